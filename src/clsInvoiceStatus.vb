@@ -1,0 +1,46 @@
+''' <summary>
+''' Caches the stored identifier of each invoice status in Shared fields. One lookup per status
+''' serves the whole process, whatever connection is passed on later calls.
+''' </summary>
+Public Class clsInvoiceStatus
+
+	Private Shared _lInvoiceStatus_Cancel As Long
+	Private Shared _lInvoiceStatus_Distributed As Long
+	Private Shared _lInvoiceStatus_Entered As Long
+	Private Shared _lInvoiceStatus_Update As Long
+	Private Shared _lInvoiceStatus_Reserved As Long
+
+	Public Shared ReadOnly Property InvoiceStatusID(eStatus As eInvoiceStatus, typConnection As clsConnectionVars) As Long
+		Get
+			Select Case eStatus
+				Case eInvoiceStatus.Cancelled
+					' Zero means the status has not been looked up yet. A lookup that yields 0 is
+					' therefore repeated on every call.
+					If _lInvoiceStatus_Cancel = 0 Then _lInvoiceStatus_Cancel = CLng(typConnection.prmParameters.GetParamID("INVOICE_STATUS", SearchParam_Types.Internal_Read_Only, eInvoiceStatus.Cancelled, SearchParam_SortByTypes.ParamOrder))
+					Return _lInvoiceStatus_Cancel
+
+				Case eInvoiceStatus.Distributed
+					If _lInvoiceStatus_Distributed = 0 Then _lInvoiceStatus_Distributed = CLng(typConnection.prmParameters.GetParamID("INVOICE_STATUS", SearchParam_Types.Internal_Read_Only, eInvoiceStatus.Distributed, SearchParam_SortByTypes.ParamOrder))
+					Return _lInvoiceStatus_Distributed
+
+				Case eInvoiceStatus.Entered
+					If _lInvoiceStatus_Entered = 0 Then _lInvoiceStatus_Entered = CLng(typConnection.prmParameters.GetParamID("INVOICE_STATUS", SearchParam_Types.Internal_Read_Only, eInvoiceStatus.Entered, SearchParam_SortByTypes.ParamOrder))
+					Return _lInvoiceStatus_Entered
+
+				Case eInvoiceStatus.Reserved
+					If _lInvoiceStatus_Reserved = 0 Then _lInvoiceStatus_Reserved = CLng(typConnection.prmParameters.GetParamID("INVOICE_STATUS", SearchParam_Types.Internal_Read_Only, eInvoiceStatus.Reserved, SearchParam_SortByTypes.ParamOrder))
+					Return _lInvoiceStatus_Reserved
+
+				Case eInvoiceStatus.Updated
+					If _lInvoiceStatus_Update = 0 Then _lInvoiceStatus_Update = CLng(typConnection.prmParameters.GetParamID("INVOICE_STATUS", SearchParam_Types.Internal_Read_Only, eInvoiceStatus.Updated, SearchParam_SortByTypes.ParamOrder))
+					Return _lInvoiceStatus_Update
+
+				' Nothing converts to 0 for a Long, so any other status returns 0.
+				Case Else
+					Return Nothing
+
+			End Select
+		End Get
+	End Property
+
+End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' Declares no members of its own beyond those inherited from Object.
+''' </summary>
+Public Class clsSalesOrderBatch
+
+End Class

@@ -1,0 +1,7 @@
+Public Enum eBatchPickJobStatus
+    ''' <summary>
+    ''' Starts at 1, so an unassigned value of 0 matches neither status.
+    ''' </summary>
+    PickGenerated = 1
+    Issued = 2
+End Enum

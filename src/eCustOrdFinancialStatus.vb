@@ -1,0 +1,13 @@
+Public Enum eCustOrdFinancialStatus
+    Entered = 1
+    Priced
+    ReadyToInvoice
+    PreInvoice
+    Invoiced
+    ''' <summary>
+    ''' Cancelled is 6 by position, not negative as in several other status enums.
+    ''' </summary>
+    Cancelled
+    Processed
+    NonInvoiceable
+End Enum
