@@ -240,9 +240,9 @@ Public Class cls_StockOrder
 
             ' Both branches make the same lookup. Only the status ID passed in differs.
             If lOperationalStatusID = -1 Then
-                eStockOrderStatus = clsParamVar.GetEnum(typConnection, "STOCK_ORDER_STATUS", StatusID, ManageParameters.ReturnTypes.enumSOOperationalCode, False) ' operational code to get the qty to use
+                eStockOrderStatus = clsParamVar.GetEnum(typConnection, "STOCK_ORDER_STATUS", StatusID, ManageParameters.ReturnTypes.NumField1, False) ' operational code to get the qty to use
             Else
-                eStockOrderStatus = clsParamVar.GetEnum(typConnection, "STOCK_ORDER_STATUS", lOperationalStatusID, ManageParameters.ReturnTypes.enumSOOperationalCode, False) ' operational code to get the qty to use
+                eStockOrderStatus = clsParamVar.GetEnum(typConnection, "STOCK_ORDER_STATUS", lOperationalStatusID, ManageParameters.ReturnTypes.NumField1, False) ' operational code to get the qty to use
             End If
 
             Select Case eStockOrderStatus

@@ -15,7 +15,7 @@ Public Class clsCNBarcodeScanFile
         Try
             ' Is there any data in the Datatable?'
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.UnDefined
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
                     ' do nothing'
@@ -239,7 +239,7 @@ Public Class clsCNBarcodeScanFile
             ' Name searches wrap the query in TOP 2. This returns just enough rows to tell a
             ' unique match from an ambiguous one. A search by ID skips the wrapper and queries
             ' the table directly.
-            If eSearch <> AdvancedTextBox.eSearchField.WithID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " SELECT TOP 2 * FROM ("
             End If
 
@@ -249,17 +249,17 @@ Public Class clsCNBarcodeScanFile
 
             sSQL = sSQL & " FROM [TMS_CNBarcodeScanFile] "
 
-            If eSearch = AdvancedTextBox.eSearchField.WithID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE [TMS_CNBarcodeScanFile].[ID] = " & lID
             Else
                 'SELECT GENERAL STATEMENT'
                 sSQL = sSQL & " ) As [TMS_CNBarcodeScanFile] "
                 sSQL = sSQL & " WHERE "
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.InCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL = sSQL & " FileName = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
-                    Case AdvancedTextBox.eSearchField.InDescription
+                    Case AdvancedTextBox.eSearchField.Description
                         sSQL = sSQL & " FileName = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
 
                     Case Else
@@ -268,7 +268,7 @@ Public Class clsCNBarcodeScanFile
 
             Dim DS As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(DS)
-                Case DBConnector.TrueFalseErrorType.UnDefined
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     GetDetails = False
                     Exit Function

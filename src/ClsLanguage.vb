@@ -41,7 +41,7 @@ Public Class clsLanguage
             ' The array is 1-based and slot 0 stays empty. For example, three language rows
             ' give lLang(0 To 3) with data in 1 to 3.
             ReDim lLang(0)
-            If typConnection.dbcConnector.DatasetIsEmpty(dstTempLanguage) = TrueFalseErrorType.No Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dstTempLanguage) = TrueFalseErrorType.False Then
 
                 For lngLanguage = 1 To dstTempLanguage.Tables(0).Rows.Count
                     Dim myRow As DataRow
@@ -61,9 +61,9 @@ Public Class clsLanguage
 
                     dstTemp = typConnection.dbcConnector.GetDataSet(strSQL)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dstTemp)
-                        Case TrueFalseErrorType.Yes
+                        Case TrueFalseErrorType.True
                             'exit
-                        Case TrueFalseErrorType.No
+                        Case TrueFalseErrorType.False
                             Dim lngCount As Integer
                             For lngCount = 0 To dstTemp.Tables(0).Rows.Count - 1
                                 Dim myRow2 As DataRow = dstTemp.Tables(0).Rows(lngCount)
@@ -77,7 +77,7 @@ Public Class clsLanguage
                     End Select
                 Next
             End If
-            Return TrueFalseErrorType.Yes
+            Return TrueFalseErrorType.True
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
             Return TrueFalseErrorType.Error

@@ -22,7 +22,7 @@ Public Class clsPrintingFormat
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Fals
+                Case TrueFalseErrorType.False
                     With typPrintingFormat
                         '----- Start Populating
                         Dim dtrCurrentRow As DataRow = dtsDataset.Tables(0).Rows(lRow)
@@ -41,7 +41,7 @@ Public Class clsPrintingFormat
                         .DoNotRelease = dtrCurrentRow("DoNotRelease")
                         dtrCurrentRow = Nothing
                     End With
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException(), _
                                                          vbCritical + vbOKOnly)

@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports ICS_Security.ICS_Security
 Imports CentralHandlerLibrary.CentralHandler
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports SystemPublicInterface.SystemPublicInterface
 Imports ClientSpecificInterface.ClientSpecificInterface
 

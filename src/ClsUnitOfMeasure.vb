@@ -91,7 +91,7 @@ Public Class clsUnitOfMeasure
     ''' <param name="decQty_From">Quanity in the From Unit of Measure.</param>
     ''' <param name="typConnection"></param>
     ''' <returns>Quanitity in the To Unit Of Measure.</returns>
-    Public Shared Function GetUnitOfMeasureQty(ByVal lUomID_From As Long, ByVal lUomID_To As Long, ByVal decQty_From As Decimal, typConnection As clsConnectionVars) As Decimal
+    Public Overloads Shared Function GetUnitOfMeasureQty(ByVal lUomID_From As Long, ByVal lUomID_To As Long, ByVal decQty_From As Decimal, typConnection As clsConnectionVars) As Decimal
 
         ' Zero for a zero quantity, a missing unit, a zero target multiplier or an error.
         GetUnitOfMeasureQty = 0
@@ -249,11 +249,11 @@ Public Class clsUnitOfMeasure
 			Dim dtsTemp As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
 				' No row keeps zero and shows no message.
-				Case DBConnector.TrueFalseErrorType.TrueValue
-				Case DBConnector.TrueFalseErrorType.FalseValue
+				Case DBConnector.TrueFalseErrorType.True
+				Case DBConnector.TrueFalseErrorType.False
 					' Only the first row is read.
 					GetStockOnHandWeight = dtsTemp.Tables(0).Rows(0).Item("Weight")
-				Case DBConnector.TrueFalseErrorType.ErrorValue
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 
@@ -274,8 +274,8 @@ Public Class clsUnitOfMeasure
 			If _lKGUOMID = 0 Then
 				' Two steps: the UOM_TYPE whose code is the KG enum value, then the
 				' UNIT_OF_MEASURE whose code is that type ID.
-				_lKGTypeID = CLng(typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.CodeExact, eUOMType.KG, ManageParameters.SearchParam_SortByTypes.NumField1))
-				_lKGUOMID = CLng(typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.CodeExact, _lKGTypeID, ManageParameters.SearchParam_SortByTypes.NumField1))
+				_lKGTypeID = CLng(typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.NumField1, eUOMType.Kilogram, ManageParameters.SearchParam_SortByTypes.NumField1))
+				_lKGUOMID = CLng(typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.NumField1, _lKGTypeID, ManageParameters.SearchParam_SortByTypes.NumField1))
 			End If
 		Catch ex As Exception
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, vbCritical)
@@ -302,7 +302,7 @@ Public Class clsUnitOfMeasure
 			' NumField1 refers to the unit's UOM_TYPE; zero means no type, so not a pallet.
 			If typParam.NumField1 = 0 Then Return False
 
-			Return clsParamVar.GetEnum(typConnection, "UOM_TYPE", typParam.NumField1, ManageParameters.ReturnTypes.NumField1, False) = eUOMType.PALLETS
+			Return clsParamVar.GetEnum(typConnection, "UOM_TYPE", typParam.NumField1, ManageParameters.ReturnTypes.NumField1, False) = eUOMType.Pallet
 		Catch ex As Exception
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, vbCritical)
 		End Try

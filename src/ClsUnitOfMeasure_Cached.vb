@@ -18,7 +18,7 @@ Public Class clsUnitOfMeasure_Cached
             ' itself uses the code as given. A Nothing code throws and returns an empty cls_Param.
             strKey = sCode.ToLower
             If IsNothing(_hstID.Item(strKey)) Then
-                GetClass = typConnection.prmParameters.GetParamClass("UNIT_OF_MEASURE", ManageParameters.SearchParam_SortByTypes.CodeField, sCode)
+                GetClass = typConnection.prmParameters.GetParamClass("UNIT_OF_MEASURE", ManageParameters.SearchParam_SortByTypes.Code, sCode)
                 _hstID.Item(strKey) = GetClass
             Else
                 GetClass = CType(_hstID.Item(strKey), ManageParameters.cls_Param)
@@ -35,21 +35,21 @@ Public Class clsUnitOfMeasure_Cached
 	''' <param name="eType"></param>
 	''' <param name="typConnection"></param>
 	''' <returns></returns>
-	Public Overloads Shared Function GetClass(ByVal eType As ICS_Enums.eUOMType, typConnection As clsConnectionVars) As ManageParameters.cls_Param
+	Public Overloads Shared Function GetClass(ByVal eType As eUOMType, typConnection As clsConnectionVars) As ManageParameters.cls_Param
 
 		GetClass = New ManageParameters.cls_Param
 
 		Try
 			' Keyed by the enum value itself.
 			If IsNothing(_hstID_Type.Item(eType)) Then
-				Dim lTypeID As Long = CLng(Val(typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.CodeExact, eType, ManageParameters.SearchParam_SortByTypes.NumField1)))
+				Dim lTypeID As Long = CLng(Val(typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.NumField1, eType, ManageParameters.SearchParam_SortByTypes.NumField1)))
                 ' An unknown type returns an empty cls_Param and caches nothing, so the next call
                 ' looks again.
                 If lTypeID < 1 Then
                     Exit Function
                 End If
                 ' The unit is found by its code being the type ID as text.
-                GetClass = typConnection.prmParameters.GetParamClass("UNIT_OF_MEASURE", ManageParameters.SearchParam_SortByTypes.CodeExact, CStr(lTypeID))
+                GetClass = typConnection.prmParameters.GetParamClass("UNIT_OF_MEASURE", ManageParameters.SearchParam_SortByTypes.ID, CStr(lTypeID))
                 _hstID_Type.Item(eType) = GetClass
             Else
                 GetClass = CType(_hstID_Type.Item(eType), ManageParameters.cls_Param)

@@ -104,7 +104,7 @@ Public Class CommonGetDetails
                     End If
             End Select
             If bActiveOnly Then
-                sSQL = sSQL & "AND [" & sTable & "].[Active] = " & YesNoType.YES
+                sSQL = sSQL & "AND [" & sTable & "].[Active] = " & YesNoType.Yes
             End If
 
             tblData = _chlHandler.DatabaseObject.GetDataSet(sSQL)

@@ -242,7 +242,7 @@ Public Class clsDefaultValueVar
             End If
 
             ' The group code is resolved to its Param ID before the preferences are read.
-            Dim parGroupName As New clsParamVar(_typConnection, "CLIENT_PREFERENCES_GROUPNAME", sGroupNameCode)
+            Dim parGroupName As ManageParameters.cls_Param = clsParamVar.GetClass(_typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, sGroupNameCode)
             Dim iGroupNameID As Long = parGroupName.ID
 
             _dtvDataview = clsClientPreferences.GetClientPreferencesDataview(_typConnection, iGroupNameID)
@@ -263,6 +263,15 @@ Public Class clsDefaultValueVar
         GroupNameDesc = 12
         Notes = 13
     End Enum
+
+    ''' <summary>
+    ''' Preference field names (FieldName) that callers pass to GetValue.
+    ''' </summary>
+    Public Class DefaultVar
+        Public Const DO_NOT_COUNT_WIP As String = "DO_NOT_COUNT_WIP"
+        Public Const RELEASE_ON_UPDATE As String = "RELEASE_ON_UPDATE"
+        Public Const SORT_STOCKTAKE_BY_AISLE_BAY_HEIGHT As String = "SORT_STOCKTAKE_BY_AISLE_BAY_HEIGHT"
+    End Class
 
     Public Function GetValue(ByVal sCode As String, ByVal eReturnField As EnumReturnValue) As String
         Dim sReturnValue As String = ""
@@ -444,7 +453,7 @@ Public Class clsModulesInstalled
         Try
 
             Dim lGroupNameID As Long
-            lGroupNameID = typConnection.prmParameters.GetParamID("CLIENT_PREFERENCES_GROUPNAME", SearchParam_Types.Code_Equals, "MODULES_INSTALLED", SearchParam_SortByTypes.Code)
+            lGroupNameID = typConnection.prmParameters.GetParamID("CLIENT_PREFERENCES_GROUPNAME", SearchParam_Types.Code, "MODULES_INSTALLED", SearchParam_SortByTypes.Code)
             Dim dtvClientPreferences As DataView
             dtvClientPreferences = clsClientPreferences.GetClientPreferencesDataview(typConnection, lGroupNameID)
 

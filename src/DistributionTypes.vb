@@ -51,8 +51,8 @@ Public Class clsDistributions_CreditorInvoice
 
             lJournalHeaderID = 0
             lDocumentTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                    ManageParameters.SearchParam_Types.ParametrageWithLabel, CType(8, enumCM_Label),
-                                    ManageParameters.SearchParam_SortByTypes.Name_FR)
+                                    ManageParameters.SearchParam_Types.NumField1, CType(8, enumCM_Label),
+                                    ManageParameters.SearchParam_SortByTypes.ID)
 
             GenerateDistributions = typConnection.dbcConnector.BeginTransaction()
 
@@ -81,7 +81,7 @@ Public Class clsDistributions_CreditorInvoice
                     lInvoiceID = dtlTable.Rows(lRowIndex)("ID")
                     typInvoice = GetInvoice(lInvoiceID, typConnection)
 
-                    If typInvoice.IsDistributed = eReturnValue.eNo Then
+                    If typInvoice.IsDistributed = YesNoType.No Then
                         lGLPeriodID = typInvoice.GLPeriodID
 
                         ' dtmPostDate starts as DateTime.MinValue, so the first undistributed
@@ -198,18 +198,18 @@ Public Class clsDistributions_CreditorInvoice
             End If
 
             lJournlTypeID = typConnection.prmParameters.GetParamID("JOURNAL_TYPE",
-                                                                                    ManageParameters.SearchParam_Types.ParametrageWithLabel, CType(8, enumCM_Label),
-                                                                                    ManageParameters.SearchParam_SortByTypes.Name_FR)
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(8, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_SortByTypes.ID)
             If lJournlTypeID < 1 Then Return typJournal
 
             lJournlDocTypeID = typConnection.prmParameters.GetParamID("JOURNAL_TYPE",
-                                                                                    ManageParameters.SearchParam_Types.ParametrageWithLabel, CType(13, enumCM_Label),
-                                                                                    ManageParameters.SearchParam_SortByTypes.Name_FR)
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(13, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_SortByTypes.ID)
             If lJournlDocTypeID < 1 Then Return typJournal
 
             lJournalReviewProcessStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS",
-                                                                                    ManageParameters.SearchParam_Types.ParametrageWithLabel, CType(1, enumCM_Label),
-                                                                                    ManageParameters.SearchParam_SortByTypes.Name_FR)
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(1, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_SortByTypes.ID)
             If lJournalReviewProcessStatusID < 1 Then Return typJournal
 
 
@@ -332,7 +332,7 @@ Public Class clsDistributions_CreditorInvoice
             ds = typConnection.dbcConnector.GetDataSet(str)
 
             ' A journal with no distribution lines is treated as an error and returns False.
-            If typConnection.dbcConnector.DatasetIsEmpty(ds) = eReturnValue.eYes Then
+            If typConnection.dbcConnector.DatasetIsEmpty(ds) = TrueFalseErrorType.True Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return False
@@ -342,7 +342,7 @@ Public Class clsDistributions_CreditorInvoice
             For lRowIndex = 0 To ds.Tables(0).Rows.Count - 1
                 dRow = ds.Tables(0).Rows(lRowIndex)
                 lInvoiceID = dRow("DocumentRefID")
-                str &= clsCreditorInvoice.GetSQL_UpdateInvoiceDistributedFlag(lInvoiceID, eReturnValue.eNo, typConnection) & vbCrLf & vbCrLf
+                str &= clsCreditorInvoice.GetSQL_UpdateInvoiceDistributedFlag(lInvoiceID, YesNoType.No, typConnection) & vbCrLf & vbCrLf
             Next
             ' Returns False when the batch fails or an exception is caught.
             CancelJournal = typConnection.dbcConnector.ExecTransaction(str)
@@ -411,8 +411,8 @@ Public Class clsDistributions_CreditorJournal
             ' The document type is looked up before the transaction. Each detail line carries
             ' it so that CancelJournal can find the source journals again.
             lDocumentTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                    ManageParameters.SearchParam_Types.ParametrageWithLabel, CType(11, enumCM_Label),
-                                    ManageParameters.SearchParam_SortByTypes.Name_FR)
+                                    ManageParameters.SearchParam_Types.NumField1, CType(11, enumCM_Label),
+                                    ManageParameters.SearchParam_SortByTypes.ID)
 
             ' The header is built after BeginTransaction, but its result is checked only when
             ' the transaction opened.
@@ -440,7 +440,7 @@ Public Class clsDistributions_CreditorJournal
                     lJournalID = dtlTable.Rows(lRowIndex)("ID")
                     typJournal = GetCreditorJournal(lJournalID, typConnection)
 
-                    If typJournal.IsDistributed = eReturnValue.eNo Then
+                    If typJournal.IsDistributed = YesNoType.No Then
 
                         ' Same rule as the invoice version: the latest JournalDate wins, and
                         ' the first undistributed journal always sets it.
@@ -543,14 +543,14 @@ Public Class clsDistributions_CreditorJournal
             End If
 
             lJournlTypeID = typConnection.prmParameters.GetParamID("JOURNAL_TYPE",
-                                                                                    ManageParameters.SearchParam_Types.ParametrageWithLabel, CType(9, enumCM_Label),
-                                                                                    ManageParameters.SearchParam_SortByTypes.Name_FR)
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(9, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_SortByTypes.ID)
 
             If lJournlTypeID < 1 Then Return typHeader
 
             lJournalReviewProcessStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS",
-                                                                                    ManageParameters.SearchParam_Types.ParametrageWithLabel, CType(1, enumCM_Label),
-                                                                                    ManageParameters.SearchParam_SortByTypes.Name_FR)
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(1, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_SortByTypes.ID)
             If lJournalReviewProcessStatusID < 1 Then Return typHeader
 
             typHeader.Active = 1
@@ -666,7 +666,7 @@ Public Class clsDistributions_CreditorJournal
 
             ' No distribution lines under the header is reported as an error and returns
             ' False.
-            If typConnection.dbcConnector.DatasetIsEmpty(ds) = eReturnValue.eYes Then
+            If typConnection.dbcConnector.DatasetIsEmpty(ds) = TrueFalseErrorType.True Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return False
@@ -676,7 +676,7 @@ Public Class clsDistributions_CreditorJournal
             For lRowIndex = 0 To ds.Tables(0).Rows.Count - 1
                 dRow = ds.Tables(0).Rows(lRowIndex)
                 lCreditorJournalID = dRow("DocumentRefID")
-                str &= clsCreditorJournal.GetSQL_UpdateJournalDistributedFlag(lCreditorJournalID, eReturnValue.eNo, typConnection) & vbCrLf & vbCrLf
+                str &= clsCreditorJournal.GetSQL_UpdateJournalDistributedFlag(lCreditorJournalID, YesNoType.No, typConnection) & vbCrLf & vbCrLf
             Next
             CancelJournal = typConnection.dbcConnector.ExecTransaction(str)
 

@@ -16,5 +16,7 @@ Public Enum EnumEmailLogDetailStatus
     Web_Pending = 8
     Cancel = 9
     CreateEmailFailed = 10
+    Scheduled = 11
+    Default_Email = 12
 
 End Enum

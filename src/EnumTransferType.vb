@@ -7,4 +7,6 @@ Public Enum EnumTransferType
     WindowsNetwork
     Email
     WebServices
+    Dropbox
+    GoogleDrive
 End Enum

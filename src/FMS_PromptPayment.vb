@@ -36,7 +36,7 @@ Public Class cls_FMS_PromptPaymentDist
     <icsSync.cls_Sync.Field(Sync:=True)> _
     Public Amount As Double
 
-    Public Shadows Function Clone(ByVal typConnection As DataSetup.clsConnectionVars) As cls_FMS_PromptPaymentDist
+    Public Shadows Function Clone(ByVal typConnection As clsConnectionVars) As cls_FMS_PromptPaymentDist
 
         ' Pre-assigned so a failed copy still returns an empty instance rather than Nothing.
         Clone = New cls_FMS_PromptPaymentDist
@@ -92,7 +92,7 @@ Public Class cls_FMS_PromptPaymentLine
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.POS_PAYOUT_CATEGORY")> _
     Public CategoryID As Long
 
-    Public Shadows Function Clone(ByVal typConnection As DataSetup.clsConnectionVars) As cls_FMS_PromptPaymentLine
+    Public Shadows Function Clone(ByVal typConnection As clsConnectionVars) As cls_FMS_PromptPaymentLine
 
         Clone = New cls_FMS_PromptPaymentLine
 

@@ -13,9 +13,9 @@ Public Class clsFMS_ReplacementDetail
             ' An empty dataset gives back a new object with ID 0 and no error, so callers can
             ' check ID = 0 for "not found".
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Value
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.False_Value
+                Case TrueFalseErrorType.False
                     ' Only the row at lRow is read, which is the first row by default. Any further
                     ' rows returned by a search clause are ignored.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -292,7 +292,7 @@ Public Class cls_FMS_ReplacementDetail
     ''' <summary>
     ''' A new record starts with OrigUpdated set to No.
     ''' </summary>
-    Public OrigUpdated As YesNoType = YesNoType.No_Value
+    Public OrigUpdated As YesNoType = YesNoType.No
     Public ReasonID As Long
     Public UserID As Long
     Public ReplacementDate As DateTime

@@ -38,7 +38,7 @@ Public Class cls_GridInfo
     Public WebColWidth As String = ""
 
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public FixedWidth As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public FixedWidth As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     <icsSync.cls_Sync.Field(Sync:=True)>
     Public Alignment As Integer
@@ -77,7 +77,7 @@ Public Class cls_GridInfo
     Public URLDataField As String = ""
 
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public ReadonlyFlag As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public ReadonlyFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     ''' <summary>
     ''' Target has no initial value, so unlike the other strings it starts as Nothing.

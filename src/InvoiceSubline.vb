@@ -11,7 +11,7 @@ Public Class InvoiceSubline
 
             'If sql call failed, report error
             Select Case udtError
-                Case DBConnector.TrueFalseErrorType.Failed
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
                     'do nothing... just means that there were no rows returned in the dataset
@@ -373,7 +373,7 @@ Public Class InvoiceSubline
             'If sql call failed, report error
             Select Case udtError
                 ' A failed query is reported and the empty array is returned.
-                Case DBConnector.TrueFalseErrorType.Failed
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 ' No rows leaves the empty array from the declaration.
                 Case DBConnector.TrueFalseErrorType.True

@@ -1,5 +1,5 @@
 Imports DBConnector
-Imports lantaviaSync.cls_Sync
+Imports icsSync.cls_Sync
 
 ''' <summary>
 ''' Caches the purchase order status lookup in one shared view for the whole process. Every lookup
@@ -23,7 +23,7 @@ Public Class clsPurchaseOrderStatusVar
 	'Purpose: Returns the requested field from the purchase_order_status lookup for the given status
 	'Accepts: eStatus - the status to look in
 	'Returns: the field's value, or an empty string if not found
-	Public Shared Function GetValue(ByVal eStatus As ePurchaseOrderStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.rtDescription) As String
+	Public Shared Function GetValue(ByVal eStatus As ePurchaseOrderStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
 		Dim sReturnValue As String = ""
 
 		Try
@@ -85,7 +85,7 @@ End Class
 ''' </summary>
 <Table("PurchaseOrder", IsSync:=True, SyncType:="lantaviaSync.cls_Sync")>
 Public Class cls_PurchaseOrder
-	Inherits lantaviaSync.cls_Sync
+	Inherits icsSync.cls_Sync
 
 	<Field(Sync:=False)> Public ID As Int64
 	<Field(Sync:=True)> Public OrderNo As String = ""
@@ -113,7 +113,7 @@ Public Class cls_PurchaseOrder
 	<Field(GUIDLookup:=True, GUIDLookupTable:="CustomerOrder", DependantClass:="DBStructure.cls_CustomerOrder", Sync:=False)> Public CustomerOrderID As Int64
 	<Field(Sync:=True)> Public Reference As String = ""
 	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.PURCHASE_ORDER_TYPE")> Public OrderTypeID As Int64
-	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="LANTAVIA_Security.cls_User", IgnoreValidation:=True)> Public EnteredByID As Int64
+	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="ICS_Security.cls_User", IgnoreValidation:=True)> Public EnteredByID As Int64
 	<Field(Sync:=True)> Public PrintedFlag As YesNoType = YesNoType.No
 	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.CURRENCY_TYPE")> Public CurrencyID As Int64
 	<Field(Sync:=True)> Public BuyExchangeRate As Double
@@ -129,7 +129,7 @@ Public Class cls_PurchaseOrder
 	<Field(Sync:=True)> Public OrderNotes As String = ""
 	<Field(Sync:=True)> Public DeliveryDocketNo As String = ""
 	<Field(Sync:=True)> Public ReceiptDate As Date
-	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="LANTAVIA_Security.cls_User", IgnoreValidation:=True)> Public ReceiptedByID As Int64
+	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="ICS_Security.cls_User", IgnoreValidation:=True)> Public ReceiptedByID As Int64
 	<Field(Sync:=True)> Public ReceiptNotes As String = ""
 	<Field(Sync:=True)> Public SubTotal As Double
 	<Field(Sync:=True)> Public TotalExtraCharges As Double
@@ -142,14 +142,14 @@ Public Class cls_PurchaseOrder
 	<Field(Sync:=True)> Public LocalTotalAmount As Double
 
 	<Field(GUIDLookup:=True, GUIDLookupTable:="ChargeZone", DependantClass:="DBStructure.cls_ChargeZone", Sync:=False)> Public ChargeZoneID As Int64
-	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="LANTAVIA_Security.cls_User", IgnoreValidation:=True)> Public LastUpdatedByID As Int64
+	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="ICS_Security.cls_User", IgnoreValidation:=True)> Public LastUpdatedByID As Int64
 	<Field(Sync:=True)> Public LastUpdated As Date
 	<Field(Sync:=True)> Public OverseasOrder As YesNoType = YesNoType.No
 	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="FMS_CreditorInvoice", DependantClass:="DBStructure.cls_FMS_CreditorInvoice", IgnoreValidation:=True)> Public InvoiceID As Int64
 	<Field(Sync:=True)> Public MaxNumberUsed As Integer
 	<Field(Sync:=True)> Public ExtMovementFlag As YesNoType = YesNoType.No
 
-	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="LANTAVIA_Security.cls_User", IgnoreValidation:=True)> Public AuthorisedByID As Int64
+	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="ICS_Security.cls_User", IgnoreValidation:=True)> Public AuthorisedByID As Int64
 
 	<Field(Sync:=True)> Public ExportedDate As Date
 	<Field(Sync:=True)> Public CostsNotUpdated As YesNoType = YesNoType.No
@@ -178,6 +178,8 @@ Public Class cls_PurchaseOrder
 	<Field(Sync:=False)> Public _CreateBackOrder As Boolean
 	<Field(Sync:=False)> Public _DebtorID As Int64
 	<Field(Sync:=False)> Public _IsSundry As Boolean
+	''' <summary>Order-level discount; nothing stores it, so it stays 0.</summary>
+	<Field(Sync:=False)> Public Discount As Double
 	<Field(Sync:=False)> Public _WarehouseSingleBin As Boolean
 	<Field(Sync:=False)> Public _WarehouseInStocktake As Boolean = False
 	<Field(Sync:=False)> Public _OrigStatusID As Int64
@@ -235,7 +237,7 @@ End Class
 
 <Table("PurchaseOrderExtraCharges", IsSync:=True, SyncType:="lantaviaSync.cls_Sync")>
 Public Class cls_PurchaseOrderExtraCharges
-	Inherits lantaviaSync.cls_Sync
+	Inherits icsSync.cls_Sync
 
 	<Field(Sync:=False)> Public ID As Int64
 	<Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PurchaseOrder", DependantClass:="DBStructure.cls_PurchaseOrder")> Public PurchaseOrderID As Int64

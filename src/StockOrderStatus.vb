@@ -8,4 +8,6 @@ Public Enum StockOrderStatus
     PartReceived = 4
     [Exception] = 5
     OnHold = 6
+    PendingPickup = 7
+    PickupCancelled = 8
 End Enum

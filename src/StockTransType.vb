@@ -1,6 +1,6 @@
 Public Enum StockTransType
     ''' <summary>
-    ''' Every value is explicit and runs 1 to 22 without gaps, so reordering members leaves the
+    ''' Every value is explicit and runs 1 to 23 without gaps, so reordering members leaves the
     ''' stored numbers unchanged.
     ''' </summary>
     STOCKRECEIPT = 1
@@ -25,4 +25,5 @@ Public Enum StockTransType
     STOCKRETURN = 20
     KITASSEMBLY = 21
     PALLETADJUST = 22
+    PICKINGPROCESS = 23
 End Enum

@@ -19,7 +19,7 @@ Public Class cls_TMS_DefaultDebtor
     ''' <summary>
     ''' A new record starts as active unless the caller changes it.
     ''' </summary>
-    <cls_Sync.Field(Sync:=False)> Public Active As YesNoType = YesNoType.Active
+    <cls_Sync.Field(Sync:=False)> Public Active As YesNoType = YesNoType.Yes
 
     'Codes
     Public _SenderCode As String

@@ -23,10 +23,10 @@ Public Class clsTaskColumnMappingHeader
             'make sure the dataset is not empty
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.TRUE_
+                Case TrueFalseErrorType.True
                 ' Do nothing, just return an empty typTaskColumnMappingHeader object
 
-                Case TrueFalseErrorType.FALSE_
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(iRow)
                         typTaskColumnMappingHeader.ID = .Item("ID")
                         typTaskColumnMappingHeader.ScheduledTaskID = .Item("ScheduledTaskID")
@@ -47,7 +47,7 @@ Public Class clsTaskColumnMappingHeader
                         typTaskColumnMappingHeader.Active = .Item("Active")
                     End With
 
-                Case TrueFalseErrorType.ERROR_
+                Case TrueFalseErrorType.Error
                     'the function encountered an error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -357,18 +357,18 @@ Public Class clsTaskColumnMappingHeader
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
 
-                Case TrueFalseErrorType.ERROR_
+                Case TrueFalseErrorType.Error
                     'the function encountered an error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A lookup error returns False, the same as "not found", after the error
                     ' has been reported.
                     Return False
 
-                Case TrueFalseErrorType.TRUE_
+                Case TrueFalseErrorType.True
                     'no records were returned from the database so no such mapping exists
                     Return False
 
-                Case TrueFalseErrorType.FALSE_
+                Case TrueFalseErrorType.False
                     'the mapping exists in the database
                     Return True
 
@@ -408,7 +408,7 @@ Public Class cls_TaskColumnMappingHeader
     ''' <summary>
     ''' New headers are active unless the caller changes this.
     ''' </summary>
-    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.YES
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 
     ''' <summary>
     ''' Filled by the caller before Insert or Update; the load methods never fill it.

@@ -285,14 +285,14 @@ Public Class clsWidget
             Dim sSQLSelect As String = ""
             ' For code and description searches the query is wrapped so that TOP 2 applies.
             ' Two rows are enough to tell a unique match from several.
-            If eSearch <> AdvancedTextBox.eSearchField.SearchByID Then sSQLSelect &= " SELECT TOP 2 * FROM ("
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then sSQLSelect &= " SELECT TOP 2 * FROM ("
             sSQLSelect &= " SELECT "
             sSQLSelect &= "  [ID] "
             sSQLSelect &= ", Code "
             sSQLSelect &= ", Description"
             sSQLSelect &= " FROM [Widget] "
 
-            If eSearch = AdvancedTextBox.eSearchField.SearchByID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQLSelect &= " WHERE [Widget].[ID] = " & lID
             Else
                 ' The inner query is aliased as [Widget] so the outer WHERE can use the plain
@@ -300,10 +300,10 @@ Public Class clsWidget
                 sSQLSelect &= " ) As [Widget] "
                 sSQLSelect &= " WHERE "
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.SearchByCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQLSelect &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
-                    Case AdvancedTextBox.eSearchField.SearchByDesc
+                    Case AdvancedTextBox.eSearchField.Description
                         sSQLSelect &= " Description = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
 
                 End Select

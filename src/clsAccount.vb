@@ -691,7 +691,7 @@ Public Class clsAccount
             Dim ds As DataSet
             'determine supplied search parameter
             'build SQL statement
-            If eSearch <> AdvancedTextBox.eSearchField.ByID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 ' TOP 2 is enough to tell a unique match from an ambiguous one. Two rows make
                 ' the lookup return False further down.
                 strSQL &= " SELECT TOP 2 * FROM ("
@@ -706,7 +706,7 @@ Public Class clsAccount
             strSQL &= " FROM [FMS_Account] "
             strSQL &= " LEFT JOIN [FMS_Account_ML] ON [FMS_Account_ML].[FMS_AccountID] = [FMS_Account].[ID] "
             strSQL &= " AND [FMS_Account_ML].[LanguageID] = " & chlHandler.Language.CurrentLanguageID
-            If eSearch = AdvancedTextBox.eSearchField.ByID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 ' A search by ID uses no derived table and no TOP, because ID identifies at
                 ' most one row.
                 strSQL &= " WHERE [FMS_Account].[ID] = " & lID
@@ -715,9 +715,9 @@ Public Class clsAccount
                 strSQL &= " WHERE "
                 'Add the search clause as required
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.ByCode
+                    Case AdvancedTextBox.eSearchField.Code
                         strSQL &= " [AccountNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case AdvancedTextBox.eSearchField.ByDescription
+                    Case AdvancedTextBox.eSearchField.Description
                         strSQL &= " [AccountName] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
                 ' sSearch2 is appended as it stands and is not quoted, so it must be a numeric
@@ -773,9 +773,9 @@ Public Class clsAccount
                 'we only want to do this once in this execution of the program
                 _lAccountType_BalanceAccount =
                     typConnection.prmParameters.GetParamID("GL_ACCOUNT_TYPE",
-                                                           ManageParameters.SearchParam_Types.ByParameterValue,
+                                                           ManageParameters.SearchParam_Types.NumField1,
                                                            1,
-                                                           ManageParameters.SearchParam_SortByTypes.PositionID)
+                                                           ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             'get datasert

@@ -53,18 +53,18 @@ Public Class clsAddSubtotalsToDataView
 
         Try
             _typConnection = typConnection
-            Dim ListColumnsToAdd As String = clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.StringData, sLstOfColumnsCode, ReturnTypes.ColumnList, False, False)
+            Dim ListColumnsToAdd As String = clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.Code, sLstOfColumnsCode, ReturnTypes.TextField1, False, False)
             ColumnsToAdd = GenerateColumnListFromCommaSeparatedList(ListColumnsToAdd)
 
             ' The numeric value is cast straight to eSubTotalLocation, so only -1 or +1 match a
             ' member.
-            enmSubTotalLocation = CType(clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.StringData, sLstOfColumnsCode, ReturnTypes.NumericData, False, False), eSubTotalLocation)
+            enmSubTotalLocation = CType(clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.Code, sLstOfColumnsCode, ReturnTypes.NumField1, False, False), eSubTotalLocation)
 
-            sColumnToGroupBy = clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.StringData, sLstOfColumnsCode, ReturnTypes.ColumnName, False, False)
+            sColumnToGroupBy = clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.Code, sLstOfColumnsCode, ReturnTypes.TextField2, False, False)
 
-            sSubColumnToGroupBy = clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.StringData, sLstOfColumnsCode, ReturnTypes.SubColumnName, False, False)
+            sSubColumnToGroupBy = clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.Code, sLstOfColumnsCode, ReturnTypes.TextField3, False, False)
 
-            sSpecialSortColumn = clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.StringData, sLstOfColumnsCode, ReturnTypes.SpecialSort, False, False)
+            sSpecialSortColumn = clsParamVar.GetValue(typConnection, "LIST_OF_COLUMNS_FOR_ADD_COLUMNS_TO_SUBTOTAL", ReturnTypes.Code, sLstOfColumnsCode, ReturnTypes.TextField4, False, False)
 
         Catch ex As System.Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -467,7 +467,7 @@ Public Class clsAddSubtotalsToDataView
     Public Shared Sub ColourSubTotalRows(dgListing As ICSGrid.DBGrid, sColourParamCode As String, eRowName As enumRowName, typConnection As clsConnectionVars)
 
         Try
-            Dim sColour As String = clsParamVar.GetValue(typConnection, "ICS_SYSTEM_COLOUR", ReturnTypes.StringData, sColourParamCode, ReturnTypes.ColumnName, False, False)
+            Dim sColour As String = clsParamVar.GetValue(typConnection, "ICS_SYSTEM_COLOUR", ReturnTypes.Code, sColourParamCode, ReturnTypes.Value, False, False)
 
             ' Rows are coloured by matching ColourCode against the keys set below.
             dgListing.ColourRows = True

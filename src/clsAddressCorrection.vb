@@ -16,7 +16,7 @@ Public Class clsAddressCorrection
 
             Dim lRetval = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             If lRetval <> DBConnector.TrueFalseErrorType.Error Then
-                If lRetval = DBConnector.TrueFalseErrorType.No Then
+                If lRetval = DBConnector.TrueFalseErrorType.False Then
 
                     With dtsDataset.Tables(0).Rows(iRow)
                         typAddressCorrection.ID = .Item("ID")
@@ -496,11 +496,11 @@ Public Class clsAddressCorrection
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     lRetval = 0
 
-                Case DBConnector.TrueFalseErrorType.No
+                Case DBConnector.TrueFalseErrorType.False
                     ' If several rows qualify, only the first row's ID is returned.
                     lRetval = dtsDataset.Tables(0).Rows(0).Item("ID")
 
-                Case DBConnector.TrueFalseErrorType.Yes
+                Case DBConnector.TrueFalseErrorType.True
                     lRetval = 0
 
             End Select
@@ -631,7 +631,7 @@ Public Class clsAddressCorrection
 
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.No Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.False Then
 
                 ' Each field keeps the last non-empty fix seen. A blank fix or a zero ID in a
                 ' later row leaves the earlier value in place, so rules can each correct different

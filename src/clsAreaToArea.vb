@@ -1,5 +1,5 @@
 Imports VB = Microsoft.VisualBasic
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports System.Reflection
 Imports ICS.Functions
 ''' <summary>
@@ -20,9 +20,9 @@ Public Class clsAreaToArea
         Try
             'check that there is data in the dataset
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FALSE 'not empty
+                Case TrueFalseErrorType.False 'not empty
                     With typAreaToArea
                         ' lRow defaults to 0, so callers depend on their ORDER BY to put the
                         ' preferred match first. The joined code and description columns exist
@@ -49,7 +49,7 @@ Public Class clsAreaToArea
                         ._ChargeZoneDesc = wrkDataRow("ChargeZoneDesc")
                     End With
                 ' An empty result or an error returns a new, unfilled object rather than Nothing.
-                Case TrueFalseErrorType.TRUE 'empty
+                Case TrueFalseErrorType.True 'empty
                     ' do nothing
             End Select
         Catch ex As Exception
@@ -200,11 +200,11 @@ Public Class clsAreaToArea
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQLString)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     bReturn = True
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                     ' do nothing
             End Select
         Catch ex As Exception

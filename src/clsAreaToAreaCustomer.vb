@@ -17,7 +17,7 @@ Public Class clsAreaToAreaCustomer
 
             ' A Null result means the query itself failed and is logged. An empty but valid
             ' dataset is not an error and leaves the defaults.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) <> DBConnector.TrueFalseErrorType.Null Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) <> DBConnector.TrueFalseErrorType.Error Then
                 If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.False Then
                     With dtsDataset.Tables(0).Rows(lRow)
                         typAreaToAreaCustomer.ID = .Item("ID")

@@ -39,16 +39,16 @@ Public Class clsAsset
         Dim drwRow As DataRow                 ' Rows of Data from the DataSet
 
         Try
-            ' Only the False result fills the object. Undefined, Empty and exceptions all leave
-            ' the new empty instance. True is reported through the handler with the connector's
+            ' Only the False result fills the object. Undefined, True (no rows) and exceptions all leave
+            ' the new empty instance. Error is reported through the handler with the connector's
             ' last error.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Undefined
+                Case DBConnector.TrueFalseErrorType.Undefined
 
-                Case TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the row at lRow is read. CInt narrows the index, and an index beyond
                     ' the table throws and is caught below.
                     drwRow = dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -139,7 +139,7 @@ Public Class clsAsset
             If blnOK Then
                 ' The transaction type is looked up by its parameter value through the parameter
                 ' list. The record stores the ID that this lookup returns.
-                Dim lTransactionType As Long = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.SearchByValue, CStr(2), SearchParam_SortByTypes.SortByID))
+                Dim lTransactionType As Long = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.NumField1, CStr(2), SearchParam_SortByTypes.ID))
                 ' Built from the object after the update succeeded, so the transaction records the
                 ' amended values.
                 sSQL = clsAssetTransaction.GetSQL_Insert_AMS_Transaction_by_Asset(typAMS_Asset, lTransactionType, typConnection)
@@ -200,7 +200,7 @@ Public Class clsAsset
 
         Try
             ' Read before the transaction starts, so the parameter lookup is not part of it.
-            Dim lTransactionType As Long = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.SearchByValue, CStr(1), SearchParam_SortByTypes.SortByID))
+            Dim lTransactionType As Long = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.NumField1, CStr(1), SearchParam_SortByTypes.ID))
             With typAMS_Asset
                 If ._ManualAssetNo Then
                     sAssetNoSQL = GetSQL_Insert_AMS_Asset(typAMS_Asset, "", typConnection)
@@ -292,7 +292,7 @@ Public Class clsAsset
             blnOK = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             If blnOK Then
-                lTransactionType = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.SearchByValue, CStr(5), SearchParam_SortByTypes.SortByID))
+                lTransactionType = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.NumField1, CStr(5), SearchParam_SortByTypes.ID))
                 sSQL = clsAssetTransaction.GetSQL_Insert_AMS_Transaction_by_Asset(typAMS_Asset, lTransactionType, typConnection)
                 ' Recorded only after the transfer update succeeds, and in the same transaction.
                 blnOK = typConnection.dbcConnector.ExecTransaction(sSQL)
@@ -352,7 +352,7 @@ Public Class clsAsset
             blnOK = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             If blnOK Then
-                lTransactionType = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.SearchByValue, CStr(3), SearchParam_SortByTypes.SortByID))
+                lTransactionType = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.NumField1, CStr(3), SearchParam_SortByTypes.ID))
                 sSQL = clsAssetTransaction.GetSQL_Insert_AMS_Transaction_by_Asset(typAMS_Asset, lTransactionType, typConnection)
                 blnOK = typConnection.dbcConnector.ExecTransaction(sSQL)
             End If
@@ -438,7 +438,7 @@ Public Class clsAsset
             blnOK = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             If blnOK Then
-                lTransactionType = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.SearchByValue, CStr(6), SearchParam_SortByTypes.SortByID))
+                lTransactionType = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", SearchParam_Types.NumField1, CStr(6), SearchParam_SortByTypes.ID))
                 sSQL = clsAssetTransaction.GetSQL_Insert_AMS_Transaction_by_Asset(typAMS_Asset, lTransactionType, typConnection)
                 blnOK = typConnection.dbcConnector.ExecTransaction(sSQL)
             End If
@@ -987,18 +987,18 @@ Public Class clsAsset
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
 
-                Case TrueFalseErrorType.Undefined
+                Case DBConnector.TrueFalseErrorType.Undefined
 
-                ' True from DatasetIsEmpty is reported as an error and answered False, so a failed
+                ' An error is reported and answered False, so a failed
                 ' lookup reads as "number not in use".
-                Case TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
-                Case TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
             End Select
@@ -1023,7 +1023,7 @@ Public Class clsAsset
 
             ' Outside an ID search, only two rows are fetched. That is enough to tell one match
             ' from several, and more than one match is rejected below.
-            If eSearch <> AdvancedTextBox.eSearchField.Search_ID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 sSQL += " TOP 2 "
             End If
 
@@ -1040,9 +1040,9 @@ Public Class clsAsset
 
             ' Any other search field adds no WHERE clause, so the lookup succeeds only when
             ' exactly one asset exists.
-            If eSearch = AdvancedTextBox.eSearchField.Search_ID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL += " WHERE [AMS_Asset].[ID] = " & lID
-            ElseIf eSearch = AdvancedTextBox.eSearchField.Search_Code Then
+            ElseIf eSearch = AdvancedTextBox.eSearchField.Code Then
                 sSQL += "WHERE AssetNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
             End If
 
@@ -1052,7 +1052,7 @@ Public Class clsAsset
 
                 Case DBConnector.TrueFalseErrorType.Undefined
 
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     Call chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
@@ -1070,7 +1070,7 @@ Public Class clsAsset
 
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 

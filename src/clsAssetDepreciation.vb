@@ -16,9 +16,9 @@ Public Class clsAssetDepreciation
         Try
             Dim drwRow As DataRow
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.DBTrue ' No Errors, but no Data
+                Case DBConnector.TrueFalseErrorType.True ' No Errors, but no Data
                     Exit Function
-                Case DBConnector.TrueFalseErrorType.DBFalse ' No Errors, and data found
+                Case DBConnector.TrueFalseErrorType.False ' No Errors, and data found
                     ' lRow must be within the table's rows. An index past the end throws and is
                     ' reported in the Catch below, and the object comes back empty.
                     drwRow = dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -46,7 +46,7 @@ Public Class clsAssetDepreciation
                         .UserID = drwRow("UserID")
                     End With
                     drwRow = Nothing
-                Case DBConnector.TrueFalseErrorType.DBError ' Errors
+                Case DBConnector.TrueFalseErrorType.Error ' Errors
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch myException As Exception
@@ -115,7 +115,7 @@ Public Class clsAssetDepreciation
                 ' Looks up the asset transaction type whose parameter Code is "4" and passes its
                 ' ID to the asset transaction insert.
                 lTranTypeID = CLng(typConnection.prmParameters.GetParamID("ASSET_TRANSACTION_TYPE", ManageParameters.SearchParam_Types.Code, _
-                                                                     CStr(4), ManageParameters.SearchParam_SortByTypes.Order))
+                                                                     CStr(4), ManageParameters.SearchParam_SortByTypes.ID))
                 sSQL = clsAssetTransaction.GetSQL_Insert_AMS_Transaction_by_Asset(typAMS_Asset, lTranTypeID, typConnection)
                 ' Runs only if the depreciation insert succeeded. A False from either insert skips
                 ' the commit.
@@ -396,11 +396,11 @@ Public Class clsAssetDepreciation
             sSQL = sSQL & " AND GLYearID > 0 "
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(sSQL))
-                Case DBConnector.TrueFalseErrorType.DBTrue ' No Errors, but no Data
+                Case DBConnector.TrueFalseErrorType.True ' No Errors, but no Data
                     'do nothing
-                Case DBConnector.TrueFalseErrorType.DBFalse ' No Errors, and data found
+                Case DBConnector.TrueFalseErrorType.False ' No Errors, and data found
                     CheckAMS_HasDepreciation = True
-                Case DBConnector.TrueFalseErrorType.DBError ' Errors
+                Case DBConnector.TrueFalseErrorType.Error ' Errors
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch myException As Exception
@@ -464,9 +464,9 @@ Public Class clsAssetDepreciation
         Try
             Dim drwRow As DataRow
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.DBTrue ' No Errors, but no Data
+                Case DBConnector.TrueFalseErrorType.True ' No Errors, but no Data
                     Exit Function
-                Case DBConnector.TrueFalseErrorType.DBFalse ' No Errors, and data found
+                Case DBConnector.TrueFalseErrorType.False ' No Errors, and data found
                     drwRow = dtsDataset.Tables(0).Rows(CInt(lRow))
                     With Populate_SumDepreciation
                         ' All three fields are read only when LastDeprDate is not null. If every
@@ -478,7 +478,7 @@ Public Class clsAssetDepreciation
                         End If
                     End With
                     drwRow = Nothing
-                Case DBConnector.TrueFalseErrorType.DBError ' Errors
+                Case DBConnector.TrueFalseErrorType.Error ' Errors
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch myException As Exception

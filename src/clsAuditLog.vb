@@ -13,9 +13,9 @@ Public Class clsAuditLog
         Dim typAuditLog As New cls_AuditLog
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.True_
+                Case DBConnector.TrueFalseErrorType.True
                     ' Get out - no records
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
                     Dim MyDR As DataRow = dtsDataset.Tables(0).Rows(lRow)
                     typAuditLog.ID = CLng(MyDR("ID"))
                     typAuditLog.UserID = CLng(MyDR("UserID"))
@@ -32,7 +32,7 @@ Public Class clsAuditLog
                     typAuditLog.LangID = CLng(MyDR("LangID"))
                     typAuditLog.VersionNumber = CStr(MyDR("VersionNumber").ToString)
                     MyDR = Nothing
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
         Catch ex As Exception
@@ -387,7 +387,7 @@ Public Class clsAuditLog
             Dim typAuditLog As New cls_AuditLog
 
             Dim typDefaultValue As New clsDefaultValueVar(typConnection, "AUDIT_LOG")
-            Dim sAllowInsert As String = typDefaultValue.GetValue("ALLOW_INSERT")
+            Dim sAllowInsert As String = typDefaultValue.GetValue("ALLOW_INSERT", clsDefaultValueVar.EnumReturnValue.DefaultValue)
 
             If Val(sAllowInsert) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.No)) Then
                 Exit Sub
@@ -451,7 +451,7 @@ Public Class clsAuditLog
         Dim sComparisonResult As String = ""
         Try
             Dim typAuditLogDefaultValues As New clsDefaultValueVar(typConnection, "AUDIT_LOG")
-            Dim sAllowInsert As String = typAuditLogDefaultValues.GetValue("ALLOW_INSERT")
+            Dim sAllowInsert As String = typAuditLogDefaultValues.GetValue("ALLOW_INSERT", clsDefaultValueVar.EnumReturnValue.DefaultValue)
 
             If Val(sAllowInsert) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.No)) Then
                 Return sComparisonResult

@@ -296,7 +296,7 @@ Public Class clsAutoManifest
 
 					GoTo EndTan
 
-				Case TrueFalseErrorType.Err
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name _
 																								, typConnection.dbcConnector.GetErrorException _
 																								, MsgBoxStyle.Critical)
@@ -363,7 +363,7 @@ Public Class clsAutoManifest
 				If dvRows.ToList.Count > 0 Then
 					typConsignDetail.OnManifestID = 0
 					For Each r In dvRows.OrderBy(Function(x) x.Field(Of Integer)("ManifestType"))
-						Dim eLineStatus = clsParamVar.GetEnum(typConnection, "TRACKING_STATUS", r("LineStatusID"), ManageParameters.ReturnTypes.Val_Enum)
+						Dim eLineStatus = clsParamVar.GetEnum(typConnection, "TRACKING_STATUS", r("LineStatusID"), ManageParameters.ReturnTypes.NumField1)
 
 						Select Case CType(r("ManifestType"), e_ManifestType)
 							Case e_ManifestType.Delivery
@@ -395,7 +395,7 @@ Public Class clsAutoManifest
 						Else
 							' checking for OnManifest status, the Consignments on this "ForReview" manifest will remain on that manifest, unless their Delivery Depots match the destination of the OnManifest and they are not being pickup
 							Dim typOnManifest = clsTMS_Manifest.GetTMS_Manifest(typConsignDetail.OnManifestID, typConnection, True)
-							If (typOnManifest._StatusNumeric = eManifestStatus.ForReview Or typOnManifest._StatusNumeric = eManifestStatus.Closed) And typOnManifest.ToDepotID = typConsignDetail.DeliveryDepotID Then
+							If (typOnManifest._StatusNumeric = e_ManifestStatus.ForReview Or typOnManifest._StatusNumeric = e_ManifestStatus.Closed) And typOnManifest.ToDepotID = typConsignDetail.DeliveryDepotID Then
 								If typConsignDetail.AutoDelivery = True Then
 									Continue For
 								End If
@@ -480,7 +480,7 @@ Public Class clsAutoManifest
 			sbMsgConsignment = ""
 			sbMsgTemplate = ""
 
-			lManifestStatus = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.Val_Enum)
+			lManifestStatus = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
 			If clsDefaultValue.GetValue_DefaultValue("ADD_TO_EXISTING_MANIFEST") = clsYesNoVar.Yes(typConnection) Then bAddToExisting = True
 
 			For Each itm In lstDelRunChunks
@@ -707,7 +707,7 @@ EndTan:
 				Exit Try
 			End If
 
-			typConDetails.eCommonLocationRefType = clsParamVar.GetEnum(typConnection, "TRACKING_LOCATION", lstLocationTypeIDs.First, ManageParameters.ReturnTypes.Val_Enum)
+			typConDetails.eCommonLocationRefType = clsParamVar.GetEnum(typConnection, "TRACKING_LOCATION", lstLocationTypeIDs.First, ManageParameters.ReturnTypes.NumField1)
 
 			typConDetails.lstConsignmentTrackingID = New List(Of Long)
 			typConDetails.lstConsignmentTrackingID = (From fld In lstPlanning Select fld.ID).ToList()

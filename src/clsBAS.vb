@@ -194,8 +194,8 @@ Public Class clsBAS
                 ' Each added line grows the array by one and keeps any line already there.
                 iCurrent = GetBASDetailFromInvoice.Length
                 ReDim Preserve GetBASDetailFromInvoice(iCurrent)
-                GetBASDetailFromInvoice(iCurrent) = New cls_FMS_BAS_Detail
-                With GetBASDetailFromInvoice(iCurrent)
+                GetBASDetailFromInvoice.SetValue(New cls_FMS_BAS_Detail, iCurrent)
+                With GetBASDetailFromInvoice.ElementAt(iCurrent)
                     .ABN = sABN
                     If bUseG07 Then   'just G07
                         .BASCategoryID = clsDebtorBAS_Variables.lG07_ID
@@ -218,8 +218,8 @@ Public Class clsBAS
             If bG07Add Then
                 iCurrent = GetBASDetailFromInvoice.Length
                 ReDim Preserve GetBASDetailFromInvoice(iCurrent)
-                GetBASDetailFromInvoice(iCurrent) = New cls_FMS_BAS_Detail
-                With GetBASDetailFromInvoice(iCurrent)
+                GetBASDetailFromInvoice.SetValue(New cls_FMS_BAS_Detail, iCurrent)
+                With GetBASDetailFromInvoice.ElementAt(iCurrent)
                     .ABN = sABN
                     ' The untaxed line uses lBASCategoryID (G03 or the sales order's tax-type
                     ' category), not lG07_ID.

@@ -21,7 +21,7 @@ Public Class clsBASCategory
             If _hstParamID(eCategory) Is Nothing Then
                 ' Matches the parameter whose value is the enum's integer as text, e.g. a category
                 ' of 3 is searched as "3". A returned 0 is cached too and not looked up again.
-                rtnID = typConnection.prmParameters.GetParamID("BAS_CATEGORY", ManageParameters.SearchParam_Types.byParamValue, CInt(eCategory).ToString, ManageParameters.SearchParam_SortByTypes.bySortOrder)
+                rtnID = typConnection.prmParameters.GetParamID("BAS_CATEGORY", ManageParameters.SearchParam_Types.NumField1, CInt(eCategory).ToString, ManageParameters.SearchParam_SortByTypes.SortOrder)
                 _hstParamID(eCategory) = rtnID
             Else
                 rtnID = _hstParamID(eCategory)
@@ -56,9 +56,9 @@ Public Class clsBASCategory
 
             ' An ID search always reports success. A non-positive ID just clears the code and
             ' description.
-            If eSearch = AdvancedTextBox.eSearchField.byID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 If lID > 0 Then
-                    typParameters.SearchParamID("BAS_CATEGORY", ManageParameters.SearchParam_Types.byParamID, lID, lID, sCode, sDescription, Nothing, Nothing)
+                    typParameters.SearchParamID("BAS_CATEGORY", ManageParameters.SearchParam_Types.ID, lID, lID, sCode, sDescription, Nothing, Nothing)
                 Else
                     sCode = ""
                     sDescription = ""
@@ -73,7 +73,7 @@ Public Class clsBASCategory
 
             Dim col_Return As ManageParameters.RecordsFound
 
-            col_Return = typParameters.SearchParamID("BAS_CATEGORY", ManageParameters.SearchParam_Types.byParamCode, sCode, lID, sCode, sDescription, Nothing, hstInnerSQL)
+            col_Return = typParameters.SearchParamID("BAS_CATEGORY", ManageParameters.SearchParam_Types.Code, sCode, lID, sCode, sDescription, Nothing, hstInnerSQL)
 
             ' Only an exact single match counts. No match or several matches return False.
             If col_Return = ManageParameters.RecordsFound.SingleRecord Then

@@ -59,7 +59,7 @@ Public Class clsBASDetail
 
                     End With
 
-                Case DBConnector.TrueFalseErrorType.Error_Encountered
+                Case DBConnector.TrueFalseErrorType.Error
                     With typConnection
                         .chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End With

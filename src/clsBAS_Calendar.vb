@@ -565,7 +565,7 @@ Public Class clsBAS_Calendar
                 If bOnlyOpen Then
                     'Get open status ID
                     If _lOpenStatusID = 0 Then
-                        _lOpenStatusID = typConnection.prmParameters.GetParamID("BAS_PERIOD_STATUS", SearchParam_Types.Fixed, 1, SearchParam_SortByTypes.SortOrder)
+                        _lOpenStatusID = typConnection.prmParameters.GetParamID("BAS_PERIOD_STATUS", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.SortOrder)
                     End If
 
                     sCondition = sCondition & "  ) OR ( " & vbNewLine
@@ -638,7 +638,7 @@ Public Class clsBAS_Calendar
                 Select Case eSearch
                     Case eSearchField.Code
                         sSQL = sSQL & " [BASPeriod] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.LongDesc
+                    Case eSearchField.Description
                         sSQL = sSQL & " [PeriodName] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
             End If

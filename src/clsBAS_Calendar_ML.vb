@@ -201,14 +201,14 @@ Public Class clsBAS_Calendar_ML
             ' DatasetIsEmpty has three outcomes. A query error is reported and then treated as
             ' "not found", so the caller goes on to build an insert.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFMS_BAS_Calendar_ML)
-                Case TrueFalseErrorType.Err_ReturnValue
+                Case TrueFalseErrorType.Error
                     ' we got an error, let's tell them
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.TFE_True
+                Case TrueFalseErrorType.True
                     ' the dataset is empty, so it doesn't exist
                     Return False
-                Case TrueFalseErrorType.TFE_False
+                Case TrueFalseErrorType.False
                     ' it exists already
                     Return True
             End Select

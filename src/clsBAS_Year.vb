@@ -27,7 +27,7 @@ Public Class clsBAS_Year
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.TFE_False
+                Case TrueFalseErrorType.False
                     Dim drwDataRow As DataRow
                     ' Only row lRow is read, the first row by default. An lRow past the last row
                     ' throws, is reported, and leaves the object unpopulated.
@@ -59,7 +59,7 @@ Public Class clsBAS_Year
 
                 ' An empty dataset (TFE_True) has no case here, so it returns the blank object
                 ' without reporting anything.
-                Case TrueFalseErrorType.Err_ReturnValue
+                Case TrueFalseErrorType.Error
                     ' Display the error and get out
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                         typConnection.dbcConnector.GetErrorException, _

@@ -1385,7 +1385,7 @@ Public Class clsBOM
 
             lValue = Val(typPreference.GetValue("DESCRIPTION_IN_TREE_MANUFACTURING", clsDefaultValueVar.EnumReturnValue.DefaultValue))
 
-            enumPreference = clsParamVar.GetEnum(typConnection, "DEF_DISPLAY_IN_TREE", lValue, ManageParameters.ReturnTypes.IntegerValue, False)
+            enumPreference = clsParamVar.GetEnum(typConnection, "DEF_DISPLAY_IN_TREE", lValue, ManageParameters.ReturnTypes.NumField1, False)
             Select Case CType(enumPreference, clsParamVar.Products)
 
                 Case clsParamVar.Products.Code
@@ -1540,7 +1540,7 @@ Public Class clsBOM
             sSql &= " FROM "
             sSql &= "   [MFG_BOM]"
 
-            If eSearch = eSearchField.LongId Then
+            If eSearch = eSearchField.ID Then
                 sSql &= " WHERE [ID] = " & lID
 
             Else

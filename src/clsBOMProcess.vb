@@ -10,7 +10,7 @@ Public Class clsBOMProcess
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.FALSE_
+                Case DBConnector.TrueFalseErrorType.False
 
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         Populate_MFG_BOMProcess.ID = CLng(.Item("ID"))
@@ -76,7 +76,7 @@ Public Class clsBOMProcess
                         ' object.
                         Populate_MFG_BOMProcess._SubstituteProductColourObjectID = Val(gcmlFunction.GetValue(CStr(.Item("ProductColourObjectID")), -1))
                     End With
-                Case DBConnector.TrueFalseErrorType.ERROR_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
             End Select
 
@@ -332,7 +332,7 @@ Public Class clsBOMProcess
                 sSQL = GetSQL_MFG_BOMProcess(" WHERE BOMID = " & lBOMID, typConnection)
                 Dim dtsProcesses As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case .dbcConnector.DatasetIsEmpty(dtsProcesses)
-                    Case DBConnector.TrueFalseErrorType.FALSE_
+                    Case DBConnector.TrueFalseErrorType.False
                         With dtsProcesses.Tables(0)
                             ' The array is sized to the row count, so every slot is filled by the
                             ' loop.
@@ -341,7 +341,7 @@ Public Class clsBOMProcess
                                 lProcesses(iLoop) = Populate_MFG_BOMProcess(dtsProcesses, typConnection, iLoop)
                             Next
                         End With
-                    Case DBConnector.TrueFalseErrorType.ERROR_
+                    Case DBConnector.TrueFalseErrorType.Error
                         .chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, vbCritical)
                 End Select
                 GetBOMProcesses = lProcesses
@@ -398,7 +398,7 @@ Public Class clsBOMProcess
             GetBOMProcesses = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(GetBOMProcesses)
-                Case DBConnector.TrueFalseErrorType.ERROR_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                 Case Else
                     For iLoop As Integer = 0 To GetBOMProcesses.Tables(0).Rows.Count - 1
@@ -447,7 +447,7 @@ Public Class clsBOMProcess
             dtsProcess = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsProcess)
-                Case DBConnector.TrueFalseErrorType.ERROR_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                 Case Else
                     With dtsProcess.Tables(0)

@@ -9,7 +9,7 @@ Public Class clsBankAccount
         Try
 
             With typBankAccount
-                ._CreditCardTypeName = typConnection.prmParameters.GetParamID("CREDIT_CARD_TYPES", ManageParameters.SearchParam_Types.SEARCH_PARAM_BY_ID, .CardTypeID, ManageParameters.SearchParam_SortByTypes.SORT_PARAM_BY_DESCRIPTION)
+                ._CreditCardTypeName = typConnection.prmParameters.GetParamID("CREDIT_CARD_TYPES", ManageParameters.SearchParam_Types.ID, .CardTypeID, ManageParameters.SearchParam_SortByTypes.Description)
             End With
 
         Catch Ex As Exception
@@ -30,7 +30,7 @@ Public Class clsBankAccount
             ' On No_Record the returned object is a new, unfilled cls_FMS_BankAccount. On Error
             ' the failure is reported and the same empty object is returned.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Okay
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow must exist in the first table. An out-of-range row throws, the error is
                     ' reported, and the object is returned as far as it was filled.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -466,10 +466,10 @@ Public Class clsBankAccount
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return True
-                Case DBConnector.TrueFalseErrorType.Okay
+                Case DBConnector.TrueFalseErrorType.False
                     ' records
                     Return True
-                Case DBConnector.TrueFalseErrorType.No_Record
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -494,7 +494,7 @@ Public Class clsBankAccount
             ' Only Okay returns True. No_Record, an error and an exception all reach the end
             ' without a Return, so the function yields the Boolean default, False.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case DBConnector.TrueFalseErrorType.Okay
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
                 Case DBConnector.TrueFalseErrorType.Error
@@ -511,7 +511,7 @@ Public Class clsBankAccount
         Try
             Dim sSQL As String = ""
 
-            If eSearch <> AdvancedTextBox.eSearchField.eSearchID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 ' For code or description searches, TOP 2 is enough to tell a unique match from an
                 ' ambiguous one. The outer query lets WHERE filter on the resolved Code and
                 ' Description aliases.
@@ -535,15 +535,15 @@ Public Class clsBankAccount
             Dim dtsDataSet As DataSet
 
             ' The ID search filters the base table directly and skips the TOP 2 wrapper.
-            If eSearch = AdvancedTextBox.eSearchField.eSearchID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL &= " WHERE [B].[ID] = " & lID
             Else
                 sSQL &= " ) As [Bank] "
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.eSearchCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL &= " [Code] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case AdvancedTextBox.eSearchField.eSearchDescription
+                    Case AdvancedTextBox.eSearchField.Description
                         sSQL &= " [Description] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
             End If
@@ -554,10 +554,10 @@ Public Class clsBankAccount
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.No_Record
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.Okay
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataSet.Tables(0)
                         ' Two rows mean the code or description matches more than one account.
                         ' Nothing is filled in, so the caller cannot pick one at random.
@@ -595,7 +595,7 @@ Public Class clsBankAccount
             With typConnection.dbcConnector
                 Using dtsDataSet As DataSet = .GetDataSet(sSQL)
                     Select Case .DatasetIsEmpty(dtsDataSet)
-                        Case DBConnector.TrueFalseErrorType.Okay
+                        Case DBConnector.TrueFalseErrorType.False
                             dtbTable = dtsDataSet.Tables(0)
                             If dtbTable.Rows.Count = 1 Then
                                 ' Only one record, then populate it

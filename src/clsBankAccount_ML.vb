@@ -184,9 +184,9 @@ Public Class clsBankAccount_ML
 
             Dim typResult As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(ds)
 
-            If typResult = TrueFalseErrorType.TRUEFALSE_Error Then
+            If typResult = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
-            ElseIf typResult = TrueFalseErrorType.TRUEFALSE_False Then
+            ElseIf typResult = TrueFalseErrorType.False Then
                 bOK = True
             End If
 

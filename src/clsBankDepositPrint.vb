@@ -117,9 +117,9 @@ Public Class clsBankDepositPrint
 			Dim dsFormats As DataSet = _typConnection.prmParameters.GetParamDataset("BANK_DEPOSIT_PRINT_FORMAT", True, False)
 
 			Select Case _typConnection.dbcConnector.DatasetIsEmpty(dsFormats)
-				Case TrueFalseErrorType.Error_occurred
+				Case TrueFalseErrorType.Error
 					_typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name(), _typConnection.dbcConnector.GetErrorException, vbCritical)
-				Case TrueFalseErrorType.Is_false
+				Case TrueFalseErrorType.False
 					_hstFormats = New Hashtable
 					Dim typFormat As cls_Param
 
@@ -406,7 +406,7 @@ Public Class clsBankDepositPrint
 						' that did not fit is retried on the next page and is still counted once.
 						_decTotalCheque += _typCashReceipt.TotalAmount
 
-						_typDebtor.GetDetails(_typCashReceipt.CustomerID, "", sDebtorName, "", "", AdvancedTextBox.eSearchField.NameOrganisation, _typConnection.chlHandler)
+						_typDebtor.GetDetails(_typCashReceipt.CustomerID, "", sDebtorName, "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
 
 						stbLines.Append(lineFormat)
 

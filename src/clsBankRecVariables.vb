@@ -147,12 +147,12 @@ Public Class clsBankRecVariables
 
             ' Matrices are looked up by their text name, not by NumField1, so renaming the
             ' parameter row breaks this lookup.
-            ExtraIncomeTaxMatrixID = typConnection.prmParameters.GetParamID("GL_MATRIX_NAME", SearchParam_Types.spt_Text, "BANK_REC_TAX_INCOME", SearchParam_SortByTypes.spt_ID)
-            ExtraExpenseTaxMatrixID = typConnection.prmParameters.GetParamID("GL_MATRIX_NAME", SearchParam_Types.spt_Text, "BANK_REC_TAX_EXPENSE", SearchParam_SortByTypes.spt_ID)
+            ExtraIncomeTaxMatrixID = typConnection.prmParameters.GetParamID("GL_MATRIX_NAME", SearchParam_Types.Code, "BANK_REC_TAX_INCOME", SearchParam_SortByTypes.ID)
+            ExtraExpenseTaxMatrixID = typConnection.prmParameters.GetParamID("GL_MATRIX_NAME", SearchParam_Types.Code, "BANK_REC_TAX_EXPENSE", SearchParam_SortByTypes.ID)
 
             ' Extra items always use the BAS document type whose NumField1 is
-            ' eBASDocumentType.Other.
-            ExtraItemBASDocumentTypeID = typConnection.prmParameters.GetParamID("BAS_DOCUMENT_TYPE", SearchParam_Types.spt_NumField1, eBASDocumentType.Other, SearchParam_SortByTypes.spt_ID)
+            ' eBASDocumentType.BankReconciliationExtraItem.
+            ExtraItemBASDocumentTypeID = typConnection.prmParameters.GetParamID("BAS_DOCUMENT_TYPE", SearchParam_Types.NumField1, eBASDocumentType.BankReconciliationExtraItem, SearchParam_SortByTypes.ID)
 
 
         Catch ex As Exception

@@ -48,16 +48,16 @@ Public Class clsBankReconciliation
 
             _typClientPref = New clsDefaultValueVar(typConnection, "BANK_RECONCILIATION")
 
-            _lJournalStatusID_Approved = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.SPT_ALL_EXC_INACTIVE, 2)
-            _lJournalStatusID_Posted = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.SPT_ALL_EXC_INACTIVE, 3)
+            _lJournalStatusID_Approved = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.NumField1, 2)
+            _lJournalStatusID_Posted = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.NumField1, 3)
 
 
-            _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.SPT_ALL_EXC_INACTIVE, 15)
+            _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, 15)
             ' Val gives 0 for an empty or non-numeric setting.
-            _lDefaultTaxFreeID = Val(_typClientPref.GetValue("BR_DEFAULT_TAXFREE"))
+            _lDefaultTaxFreeID = Val(_typClientPref.GetValue("BR_DEFAULT_TAXFREE", clsDefaultValueVar.EnumReturnValue.DefaultValue))
 
-            _lDirectDebitRegisterStatusID_Created = typConnection.prmParameters.GetParamID("DIRECTDEBITREGISTER_STATUS", ManageParameters.SearchParam_Types.SPT_ALL_EXC_INACTIVE, 0)
-            Dim lUseCreditorPaymentAutoEFT As Int64 = Val(_typClientPref.GetValue("USE_CREDITOR_PAYMENT_AUTO_EFT"))
+            _lDirectDebitRegisterStatusID_Created = typConnection.prmParameters.GetParamID("DIRECTDEBITREGISTER_STATUS", ManageParameters.SearchParam_Types.NumField1, 0)
+            Dim lUseCreditorPaymentAutoEFT As Int64 = Val(_typClientPref.GetValue("USE_CREDITOR_PAYMENT_AUTO_EFT", clsDefaultValueVar.EnumReturnValue.DefaultValue))
             Dim lNo As Int64 = clsParamVar.GetID(typConnection, "YESNO", 1)
             If lUseCreditorPaymentAutoEFT = lNo Then
                 _bUseCreditorPaymentAutoEFT = True
@@ -179,7 +179,7 @@ Public Class clsBankReconciliation
                     Select Case .DatasetIsEmpty(dsData)
                         Case ICS_Enums.ErrorTrueFalse.ErrorFound
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
-                        Case DBConnector.TrueFalseErrorType.TFE_False
+                        Case DBConnector.TrueFalseErrorType.False
                             ' The first row's ID is returned. The result stays 0 when nothing
                             ' matches or an error occurs.
                             lID = Val(dsData.Tables(0).Rows(0).Item("ID").ToString)
@@ -1004,7 +1004,7 @@ Public Class clsBankReconciliation
         Try
 
             ' The status is looked up lazily, and 0 means it has not been looked up yet.
-            If _lInvCancelledStatusID = 0 Then _lInvCancelledStatusID = typConnection.prmParameters.GetParamID("INVOICE_STATUS", ManageParameters.SearchParam_Types.SPT_ALL_EXC_INACTIVE, 3)
+            If _lInvCancelledStatusID = 0 Then _lInvCancelledStatusID = typConnection.prmParameters.GetParamID("INVOICE_STATUS", ManageParameters.SearchParam_Types.NumField1, 3)
             ' The cut-off is moved to the end of the day, as in GetSQL_BankReconciliation, so that
             ' invoices and payments stamped later that day still pass the <= filters.
             dteUpToDate = New DateTime(dteUpToDate.Year, dteUpToDate.Month, dteUpToDate.Day, 23, 59, 59)
@@ -1744,13 +1744,13 @@ Public Class clsBankReconciliation
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCheckExist)
                 Case ICS_Enums.ErrorTrueFalse.ErrorFound
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                    Return DBConnector.TrueFalseErrorType.TFE_Error
+                    Return DBConnector.TrueFalseErrorType.Error
                 ' An empty result means no reconciliation matched and returns TFE_False. Any row
                 ' returns TFE_True.
                 Case ICS_Enums.TrueFalse.True
-                    Return DBConnector.TrueFalseErrorType.TFE_False
+                    Return DBConnector.TrueFalseErrorType.False
                 Case ICS_Enums.TrueFalse.False
-                    Return DBConnector.TrueFalseErrorType.TFE_True
+                    Return DBConnector.TrueFalseErrorType.True
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -1797,7 +1797,7 @@ Public Class clsBankReconciliation
                     Select Case .DatasetIsEmpty(dsRecordData)
                         Case ICS_Enums.ErrorTrueFalse.ErrorFound
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
-                        Case DBConnector.TrueFalseErrorType.TFE_False
+                        Case DBConnector.TrueFalseErrorType.False
                             bRecordFound = True
                             decLastStatementClosing = gcmlFunction.GetValue(dsRecordData.Tables(0).Rows(0).Item("ClosingBalance").ToString)
                             ' The next statement opens one day after the last statement date.
@@ -1862,7 +1862,7 @@ Public Class clsBankReconciliation
                         Select Case .DatasetIsEmpty(dsRecordNo)
                             Case ICS_Enums.ErrorTrueFalse.ErrorFound
                                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
-                            Case DBConnector.TrueFalseErrorType.TFE_False
+                            Case DBConnector.TrueFalseErrorType.False
                                 sStatementNo = dsRecordNo.Tables(0).Rows(0).Item("StatementNo").ToString
                         End Select
                     End With
@@ -1979,10 +1979,10 @@ Public Class clsBankReconciliation
                     With .dbcConnector
                         dsData = .GetDataSet(sSQL)
                         Select Case .DatasetIsEmpty(dsData)
-                            Case DBConnector.TrueFalseErrorType.TFE_False
+                            Case DBConnector.TrueFalseErrorType.False
 
                                 decReturn = gcmlFunction.GetValue(dsData.Tables(0).Rows(0).Item("Balance").ToString)
-                            Case DBConnector.TrueFalseErrorType.TFE_Error
+                            Case DBConnector.TrueFalseErrorType.Error
                                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                         End Select
                     End With
@@ -2000,11 +2000,11 @@ Public Class clsBankReconciliation
                 dsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                    Case DBConnector.TrueFalseErrorType.TFE_False
+                    Case DBConnector.TrueFalseErrorType.False
                         ' A NULL sum means the period has no transactions yet, so the opening
                         ' balance stands.
                         If IsDBNull(dsData.Tables(0).Rows(0).Item("Amount")) = False Then decReturn += dsData.Tables(0).Rows(0).Item("Amount")
-                    Case DBConnector.TrueFalseErrorType.TFE_Error
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
             Else
@@ -2014,10 +2014,10 @@ Public Class clsBankReconciliation
                     With .dbcConnector
                         dsData = .GetDataSet(sSQL)
                         Select Case .DatasetIsEmpty(dsData)
-                            Case DBConnector.TrueFalseErrorType.TFE_False
+                            Case DBConnector.TrueFalseErrorType.False
 
                                 decReturn = gcmlFunction.GetValue(dsData.Tables(0).Rows(0).Item("Balance").ToString)
-                            Case DBConnector.TrueFalseErrorType.TFE_Error
+                            Case DBConnector.TrueFalseErrorType.Error
                                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                         End Select
                     End With
@@ -2051,7 +2051,7 @@ Public Class clsBankReconciliation
             End If
 
             ' Check if anybody has a lock on the Bank Reconciliation.
-            If clsRecordLock.CheckLock(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.SPT_ALL_EXC_INACTIVE, 169), lBankRecID, False, typConnection, sLockerUsername) <> DBConnector.TrueFalseErrorType.TFE_False Then
+            If clsRecordLock.CheckLock(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, 169), lBankRecID, False, typConnection, sLockerUsername) <> DBConnector.TrueFalseErrorType.False Then
                 ' Any result other than TFE_False, including an error from the lock check, is
                 ' treated as locked.
                 typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, sLockerUsername)

@@ -316,14 +316,14 @@ Public Class clsBarCodeInfo
             Dim sSQL As String = ""
             ' TOP 2 is enough to tell a unique match from an ambiguous one without reading every
             ' duplicate.
-            If eSearch <> eSearchField.eID Then sSQL &= " SELECT TOP 2 * FROM ("
+            If eSearch <> eSearchField.ID Then sSQL &= " SELECT TOP 2 * FROM ("
             sSQL &= " SELECT "
             sSQL &= "  [BarCodeInfo].[ID] "
             sSQL &= ", [BarCodeInfo].[Code] "
             sSQL &= ", [BarCodeInfo].[Name] "
             sSQL &= " FROM [BarCodeInfo] "
             ' eID filters by ID directly without the TOP 2 wrapper.
-            If eSearch = eSearchField.eID Then
+            If eSearch = eSearchField.ID Then
                 sSQL &= " WHERE [BarCodeInfo].[ID] = " & lID
             Else
                 sSQL &= " ) As [BarCodeInfo] "
@@ -331,9 +331,9 @@ Public Class clsBarCodeInfo
                 ' Any other eSearch value leaves WHERE empty; the statement then fails and goes
                 ' through the Error branch.
                 Select Case eSearch
-                    Case eSearchField.eCode
+                    Case eSearchField.Code
                         sSQL &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.eDescription
+                    Case eSearchField.Description
                         sSQL &= " Name = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
             End If

@@ -31,9 +31,9 @@ Public Class clsBarCodeNumber
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsresult)
                 ' An empty result leaves result False, so the transaction is rolled back below.
-                Case TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Exit Select
-                Case TrueFalseErrorType.Full
+                Case DBConnector.TrueFalseErrorType.False
                     snextid = dsresult.Tables(0).Rows(0)("AutoNum").ToString
                     If bUseSSCC Then
                         ' The stored barcode already includes the check digit.
@@ -42,7 +42,7 @@ Public Class clsBarCodeNumber
 
                     ssql = "INSERT INTO BarcodeNumber(Barcode, WhenGenerated) VALUES(" & typConnection.dbcConnector.Str2SQL(snextid) & ", GetDate())"
                     result = typConnection.dbcConnector.ExecTransaction(ssql)
-                Case TrueFalseErrorType.Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 

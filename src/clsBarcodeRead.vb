@@ -16,8 +16,8 @@ Public Class clsBarCodeRead
 		Dim typResults As New cls_BarCodeRead
 		Try
  			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.TrueValue
-				Case TrueFalseErrorType.FalseValue
+				Case TrueFalseErrorType.True
+				Case TrueFalseErrorType.False
 					With dtsDataset.Tables(0).Rows(iRow)
 						typResults.ID = CType(.Item("ID"), Long)
 						typResults.Code = .Item("Code").ToString
@@ -367,9 +367,9 @@ Public Class clsBarCodeRead
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
 										typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Return False
-				Case TrueFalseErrorType.TrueValue
+				Case TrueFalseErrorType.True
 					Return False
-				Case TrueFalseErrorType.FalseValue
+				Case TrueFalseErrorType.False
 					Return True
 			End Select
 		Catch exError As Exception
@@ -416,10 +416,10 @@ Public Class clsBarCodeRead
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
 													typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Exit Try
-				Case TrueFalseErrorType.TrueValue
+				Case TrueFalseErrorType.True
 					typResults._MatchErrorMessage = "No matches with barcode length " & lLen
 					Exit Try
-				Case TrueFalseErrorType.FalseValue
+				Case TrueFalseErrorType.False
 			End Select
 			' Every row is tested even after a match, so that a second fitting definition is
 			' counted rather than silently ignored.
@@ -585,7 +585,7 @@ Public Class clsBarCodeRead
 					' no row, _GradeID is left unchanged.
 					strSQL2 = " SELECT ID From Param WHERE Param.Param = 'PRODUCT_GRADE' AND Code = " & typConnection.dbcConnector.Str2SQL(._Grade)
 					dtsDataset = typConnection.dbcConnector.GetDataSet(strSQL2)
-					If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.FalseValue Then
+					If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.False Then
 						._GradeID = dtsDataset.Tables(0).Rows(0).Item(0)
 					End If
 				End If

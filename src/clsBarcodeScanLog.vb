@@ -6,9 +6,9 @@ Public Class clsBarcodeScanLog
 
         Try
             tfeError = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If tfeError = DBConnector.TrueFalseErrorType.NoResult Then
+            If tfeError = DBConnector.TrueFalseErrorType.True Then
                 'Bad ID Generates No Results...
-            ElseIf tfeError = DBConnector.TrueFalseErrorType.Success Then
+            ElseIf tfeError = DBConnector.TrueFalseErrorType.False Then
                 ' iRow must be a valid row index, or this line throws and the object comes back
                 ' unfilled. On NoResult or an error outcome the new, unfilled object is still
                 ' returned, so callers always get an object, never Nothing.

@@ -90,7 +90,7 @@ Partial Public Class clsBatchCard
                     typPackage = clsPackage.GetWMS_Package(typConnection, "WHERE PackageNumberID = " & typBatchCard.CompletionLines(lPtr).PackageNumberID, False, True)
 
                     'Check it is not reserved / Despatched
-                    If typPackage.IsReserved = DBConnector.YesNoType.YesValue Or typPackage.IsDespatched = YesNoType.YesValue Then
+                    If typPackage.IsReserved = DBConnector.YesNoType.Yes Or typPackage.IsDespatched = YesNoType.Yes Then
                         typConnection.chlHandler.MLMsg_Handler("clsBatchCard_19", MsgBoxStyle.Exclamation, typPackage.PalletNo)
                         Return False
                     End If
@@ -102,9 +102,9 @@ Partial Public Class clsBatchCard
                     typPackage.WarehouseID = typBatchCard.WarehouseID
                     typPackage.PalletNo = typPackageNo.PackageNumber
                     typPackage.Barcode = typPackageNo.BarCode
-                    typPackage.IsDespatched = YesNoType.NoValue
-                    typPackage.IsPrinted = YesNoType.NoValue
-                    typPackage.IsReserved = YesNoType.NoValue
+                    typPackage.IsDespatched = YesNoType.No
+                    typPackage.IsPrinted = YesNoType.No
+                    typPackage.IsReserved = YesNoType.No
                     typPackage.PackageTypeID = typPackageNo.PackageTypeID
                     typPackage.PalletTypeID = 0
 
@@ -148,7 +148,7 @@ Partial Public Class clsBatchCard
                             If typBatchCard.CompletionLines(lPtr2).GradeID > 0 Then
                                 typPackageLine.GradeID = typBatchCard.CompletionLines(lPtr2).GradeID
                             Else
-                                If typProd.MandQARelease = YesNoType.YesValue Then
+                                If typProd.MandQARelease = YesNoType.Yes Then
                                     ' The QA defaults are loaded at most once per call, and only
                                     ' when first needed.
                                     If clsDefVar Is Nothing Then clsDefVar = New clsDefaultValueVar(typConnection, "QA")
@@ -195,13 +195,13 @@ Partial Public Class clsBatchCard
                     ' matching pallet line is rewritten. No lines are added or removed.
                     typPackage = clsPackage.GetWMS_Package(typConnection, "WHERE PackageNumberID = " & typBatchCard.CompletionLines(lPtr).PackageNumberID, False, True)
 
-                    If typPackage.IsReserved = DBConnector.YesNoType.YesValue Or typPackage.IsDespatched = YesNoType.YesValue Then
+                    If typPackage.IsReserved = DBConnector.YesNoType.Yes Or typPackage.IsDespatched = YesNoType.Yes Then
                         typConnection.chlHandler.MLMsg_Handler("clsBatchCard_19", MsgBoxStyle.Exclamation, typPackage.PalletNo)
                         Return False
                     End If
 
                     ' A pallet in stocktake cannot have its grade changed.
-                    If typPackage.InStocktake = YesNoType.YesValue Then
+                    If typPackage.InStocktake = YesNoType.Yes Then
                         typConnection.chlHandler.MLMsg_Handler("clsBatchCard_23", MsgBoxStyle.Exclamation, typPackage.PalletNo)
                         Return False
                     End If
@@ -258,7 +258,7 @@ Partial Public Class clsBatchCard
             ' off sits on the pallet the line used to be on, not the one it now points to.
             Dim typPackage As cls_WMS_Package = clsPackage.GetWMS_Package(typConnection, "WHERE PackageNumberID = " & typCompletion._OrigPackageNumberID, False, False)
 
-            If typPackage.IsReserved = DBConnector.YesNoType.YesValue Or typPackage.IsDespatched = YesNoType.YesValue Then
+            If typPackage.IsReserved = DBConnector.YesNoType.Yes Or typPackage.IsDespatched = YesNoType.Yes Then
                 typConnection.chlHandler.MLMsg_Handler("clsBatchCard_19", MsgBoxStyle.Exclamation, typPackage.PalletNo)
                 Return False
             End If
@@ -310,7 +310,7 @@ Partial Public Class clsBatchCard
             strSQL &= "   DELETE FROM WMS_Package WHERE PackageNumberID = " & typCompletion._OrigPackageNumberID
             ' The pallet number is detached from the deleted package and its status is set from
             ' the PACKAGE_NUMBER_STATUS parameter looked up with constant 4.
-            strSQL &= "   UPDATE WMS_PackageNumber SET PackageID = 0, StatusID = " & clsParamVar.GetID(typConnection, "PACKAGE_NUMBER_STATUS", 4, ManageParameters.ReturnTypes.iNumber, False)
+            strSQL &= "   UPDATE WMS_PackageNumber SET PackageID = 0, StatusID = " & clsParamVar.GetID(typConnection, "PACKAGE_NUMBER_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
             strSQL &= "   WHERE ID = " & typCompletion._OrigPackageNumberID
             strSQL &= " END " & vbCrLf
 
@@ -343,7 +343,7 @@ Partial Public Class clsBatchCard
 
             lHide = Val(typBCDefault.GetValue("HIDE_BATCH_NO_FROM_LABEL", clsDefaultValueVar.EnumReturnValue.DefaultValue))
 
-            If (lHide = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YesValue, ManageParameters.ReturnTypes.auxID)) Then
+            If (lHide = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 If typBatchCard._ProductGroupID = 0 Then
                     ' The product group is looked up once and stored on the passed batch card, so
                     ' later calls skip the lookup.
@@ -352,9 +352,9 @@ Partial Public Class clsBatchCard
 
                 If Not bIgnoreProdGroup Then
                     'Find out if the batch card is either a blend or haccp, however pick up the compatibility parameters first
-                    If Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP_FORMULA", ManageParameters.ReturnTypes.iNumber, typBatchCard._ProductGroupID, ManageParameters.ReturnTypes.auxIDRef, False, False)) = 1 Then
+                    If Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP_FORMULA", ManageParameters.ReturnTypes.ID, typBatchCard._ProductGroupID, ManageParameters.ReturnTypes.FlagField1, False, False)) = 1 Then
                         If typBCDefault.GetValue_DefaultValue("ALLOW_BLEND_GENERATE_BATCH_NUMBER") <> clsYesNoVar.Yes(typConnection) Then bHide = True 'If the batch card is a blend that is generated from the tank tracking 
-                    ElseIf Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ManageParameters.ReturnTypes.auxID, typBatchCard._ProductGroupID, ManageParameters.ReturnTypes.iNumberRef, False, False)) = 1 Then
+                    ElseIf Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ManageParameters.ReturnTypes.ID, typBatchCard._ProductGroupID, ManageParameters.ReturnTypes.FlagField1, False, False)) = 1 Then
                         bHide = True ' Haccp instructions are also generated.
                     End If
                 Else
@@ -372,7 +372,7 @@ Partial Public Class clsBatchCard
             End If
 
             'Do we need to append the julian date
-            If (lCreate = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YesValue, ManageParameters.ReturnTypes.auxID)) Then
+            If (lCreate = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 If strSerBatch <> "" Then strSerBatch &= "-"
                 ' The year adds one digit and the day of the year three digits. Day 36 of a year
                 ' ending in 4 gives "4036", so batch "B100" becomes "B100-4036". With the batch
@@ -415,10 +415,10 @@ Partial Public Class clsBatchCard
 
             ' The lock type ID is looked up once and kept for later calls; 0 means not yet looked
             ' up.
-            If _lLockTypeID = 0 Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.ConstantNum, 105, ManageParameters.SearchParam_SortByTypes.SortByConstantRef)
+            If _lLockTypeID = 0 Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, 105, ManageParameters.SearchParam_SortByTypes.ID)
 
             'Lock the Batch Card
-            If clsRecordLock.CheckLock(_lLockTypeID, lBatchCardID, False, typConnection, strDisplay, "", 0) <> DBConnector.TrueFalseErrorType.False_value Then
+            If clsRecordLock.CheckLock(_lLockTypeID, lBatchCardID, False, typConnection, strDisplay, "", 0) <> DBConnector.TrueFalseErrorType.False Then
                 typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, strDisplay)
                 'Cannot lock the batch card - exit
                 Exit Sub
@@ -427,7 +427,7 @@ Partial Public Class clsBatchCard
             typBatchCard = clsBatchCard.GetFML_BatchCard(lBatchCardID, typConnection, False, True)
 
             ' Only a completed batch card can be reversed.
-            If typBatchCard.StatusID <> clsBatchCardStatusVar.GetValue(eBatchCardStatus.Completed, typConnection, ManageParameters.ReturnTypes.auxID) Then
+            If typBatchCard.StatusID <> clsBatchCardStatusVar.GetValue(eBatchCardStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID) Then
                 'Not Completed; cannot reverse completion
                 typConnection.chlHandler.MLMsg_Handler("clsBatchCard_20", MsgBoxStyle.Exclamation)
                 Exit Sub
@@ -437,7 +437,7 @@ Partial Public Class clsBatchCard
             ' run in one transaction, and any failed step rolls back the lot.
             bSuccess = typConnection.dbcConnector.BeginTransaction()
             If bSuccess = True Then
-                strSQL = "UPDATE FML_BatchCard SET StatusID = " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection, ManageParameters.ReturnTypes.auxID) & ", CompletionDate = NULL WHERE ID = " & lBatchCardID & vbCrLf
+                strSQL = "UPDATE FML_BatchCard SET StatusID = " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection, ManageParameters.ReturnTypes.ID) & ", CompletionDate = NULL WHERE ID = " & lBatchCardID & vbCrLf
                 strSQL &= " UPDATE FML_BatchCardLine SET ActualQuantity = 0  WHERE BatchCardID = " & lBatchCardID
                 bSuccess = typConnection.dbcConnector.ExecTransaction(strSQL)
             End If
@@ -493,19 +493,19 @@ Partial Public Class clsBatchCard
             strSQL &= " AND (WMS_ProdWHBatchBin.MfgDate = FML_BatchCardPartsUsed.MfgDate "
             strSQL &= " OR WMS_ProdWHBatchBin.MfgDate IS NULL AND FML_BatchCardPartsUsed.MfgDate IS NULL) "
             strSQL &= " AND WMS_ProdWHBatchBin.WarehouseID = " & lWarehouseID
-            strSQL &= " WHERE FML_BatchCardPartsUsed.BatchCardID = " & lBatchCardID & " AND WMS_ProdWHBatchBin.InStocktake = " & YesNoType.YesValue
+            strSQL &= " WHERE FML_BatchCardPartsUsed.BatchCardID = " & lBatchCardID & " AND WMS_ProdWHBatchBin.InStocktake = " & YesNoType.Yes
 
             ds = typConnection.dbcConnector.GetDataSet(strSQL)
 
             ' An error and a found row both return True. Only an empty result goes on to the
             ' second check.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.Error_value                    'Error Occured
+                Case DBConnector.TrueFalseErrorType.Error                    'Error Occured
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
-                Case DBConnector.TrueFalseErrorType.False_value
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.True_value
+                Case DBConnector.TrueFalseErrorType.True
             End Select
 
             ' Second check: the finished product has a batch bin in this warehouse that is in
@@ -513,17 +513,17 @@ Partial Public Class clsBatchCard
             strSQL = "SELECT TOP 1 WMS_ProdWHBatchBin.ID FROM "
             strSQL &= " FML_BatchCard "
             strSQL &= " INNER JOIN WMS_ProdWHBatchBin ON WMS_ProdWHBatchBin.ProductID = FML_BatchCard.ProductID AND WMS_ProdWHBatchBin.WarehouseID = " & lWarehouseID
-            strSQL &= " WHERE WMS_ProdWHBatchBin.SOHQty <> 0 AND WMS_ProdWHBatchBin.InStocktake = " & YesNoType.YesValue
+            strSQL &= " WHERE WMS_ProdWHBatchBin.SOHQty <> 0 AND WMS_ProdWHBatchBin.InStocktake = " & YesNoType.Yes
             strSQL &= " AND FML_BatchCard.ID = " & lBatchCardID
             ds = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.Error_value                    'Error Occured
+                Case DBConnector.TrueFalseErrorType.Error                    'Error Occured
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
-                Case DBConnector.TrueFalseErrorType.False_value
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.True_value
+                Case DBConnector.TrueFalseErrorType.True
                     ' The only way to return False is for both checks to find nothing.
                     Return False
             End Select

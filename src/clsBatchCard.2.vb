@@ -108,11 +108,11 @@ Partial Public Class clsBatchCard
                 If Not bResult Then
                     typConnection.dbcConnector.RollbackTransaction()
                     If typConnection.dbcConnector.GetErrorException IsNot Nothing Then
-                        If IsDeadlock(typConnection.dbcConnector.GetErrorException, typConnection) Then
+                        If clsCommonFunctions.IsDeadlock(typConnection.dbcConnector.GetErrorException, typConnection) Then
                             ' A deadlock reruns the whole insert from batch number generation
                             ' onward, with iRetryNumber counting the attempts. ShouldRetryDeadlock
                             ' decides when to stop.
-                            If ShouldRetryDeadlock(typConnection.dbcConnector, iRetryNumber, typConnection) Then
+                            If clsCommonFunctions.ShouldRetryDeadlock(typConnection.dbcConnector, iRetryNumber, typConnection) Then
                                 Return InsertFML_BatchCard(typFML_BatchCard, lstUseFormWorkCentres, typConnection, bWithinTxn, bUseBatchNumAsPrefix, lstExtraMasterBatchIDs, lTopMostBatchCardID, bIsTopMostBC, prgProgress, lblProgress, lstNewBCQty, iRetryNumber + 1)
                             Else
                                 ' Once retries are exhausted this returns False without passing

@@ -205,7 +205,7 @@ Partial Public Class clsBatchCard
           typFML_BatchCard.Formula = DBStructure.clsFormula.GetFML_Formula(typFML_BatchCard.FormulaID, typConnection, False, False)
           ' Replaces the formula's unit code with the code looked up from its UOMID in
           ' UNIT_OF_MEASURE.
-          typFML_BatchCard.Formula._UOMCode = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.Exact, typFML_BatchCard.Formula.UOMID, ManageParameters.SearchParam_SortByTypes.Code)
+          typFML_BatchCard.Formula._UOMCode = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.ID, typFML_BatchCard.Formula.UOMID, ManageParameters.SearchParam_SortByTypes.Code)
         End If
         If typFML_BatchCard.FMWorkCentreID > 0 Then
           typFML_BatchCard.FMWorkCentre = DBStructure.clsFMWorkCentre.GetFML_FMWorkCentre(typFML_BatchCard.FMWorkCentreID, typConnection, False)
@@ -214,7 +214,7 @@ Partial Public Class clsBatchCard
         Dim typProdAltUOM As New clsProdAltUOM()
         ' The customer ID of -1 is passed as is to the alternate unit lookup.
         typFML_BatchCard._ProdAltUOMID = clsProdAltUOM.GetProdAltUOM(typConnection, lDefaultCustomerID, typFML_BatchCard.ProductID, typFML_BatchCard.UOMID).ID
-        typFML_BatchCard._UOMCode = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.Exact, typFML_BatchCard.UOMID, ManageParameters.SearchParam_SortByTypes.Code)
+        typFML_BatchCard._UOMCode = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.ID, typFML_BatchCard.UOMID, ManageParameters.SearchParam_SortByTypes.Code)
         CheckForChildren(typFML_BatchCard, typConnection)
         If typFML_BatchCard.ParentBatchCardID > 0 Then GetParentDetails(typFML_BatchCard.ParentBatchCardID, typFML_BatchCard._ChildLevel, typFML_BatchCard._OrigBatchNumber, typConnection)
       End If
@@ -239,18 +239,18 @@ Partial Public Class clsBatchCard
       Dim sSQL As String = ""
 
       sSQL = " SELECT TOP 1 ID FROM FML_Batchcard WHERE ParentBatchCardID = " & typBatchCard.ID
-      sSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.DBNumber)
+      sSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID)
 
       '-- The select Clause is now done - fill up the data set
       Dim dsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-        Case DBConnector.TrueFalseErrorType.Error_Occurred
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
           ' The stored error is cleared after reporting so later dataset checks do not see it
           ' again.
           typConnection.dbcConnector.ClearErrorException()
-        Case DBConnector.TrueFalseErrorType.No
+        Case DBConnector.TrueFalseErrorType.False
           typBatchCard._HasChildren = True
       End Select
 
@@ -281,7 +281,7 @@ Partial Public Class clsBatchCard
       sSQL &= " LEFT JOIN [FML_Formula] ON [FML_Formula].[ID] = [FML_BatchCard].[FormulaID]"
 
       '-- Check if there is any condition to search from
-      If eSearch = AdvancedTextBox.eSearchField.Identity Then
+      If eSearch = AdvancedTextBox.eSearchField.ID Then
         sSQL &= " WHERE [FML_BatchCard].[ID] = " & lID
       Else
         sSQL &= " WHERE "
@@ -294,11 +294,11 @@ Partial Public Class clsBatchCard
         ' non-numeric text that Val reads as 0, excludes both forecast and forecast-proposed
         ' batches.
         If Val(sSearch2) = 1 Then
-          sSQL &= " AND StatusID = " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnectionVars, ManageParameters.ReturnTypes.DBNumber)
+          sSQL &= " AND StatusID = " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnectionVars, ManageParameters.ReturnTypes.ID)
         Else
           sSQL &= " AND StatusID NOT IN("
-          sSQL &= clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnectionVars, ManageParameters.ReturnTypes.DBNumber)
-          sSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnectionVars, ManageParameters.ReturnTypes.DBNumber) & ")"
+          sSQL &= clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnectionVars, ManageParameters.ReturnTypes.ID)
+          sSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnectionVars, ManageParameters.ReturnTypes.ID) & ")"
         End If
 
       End If
@@ -307,16 +307,16 @@ Partial Public Class clsBatchCard
       dsData = typConnectionVars.dbcConnector.GetDataSet(sSQL)
 
       Select Case typConnectionVars.dbcConnector.DatasetIsEmpty(dsData)
-        Case DBConnector.TrueFalseErrorType.Error_Occurred
+        Case DBConnector.TrueFalseErrorType.Error
           typConnectionVars.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnectionVars.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
           GetDetails = False
           Exit Function
 
-        Case DBConnector.TrueFalseErrorType.Yes
+        Case DBConnector.TrueFalseErrorType.True
           GetDetails = False
           Exit Function
 
-        Case DBConnector.TrueFalseErrorType.No
+        Case DBConnector.TrueFalseErrorType.False
           ' Duplicate batch numbers are treated as not found, and the ByRef outputs keep their
           ' incoming values.
           If dsData.Tables(0).Rows.Count > 1 Then

@@ -57,9 +57,9 @@ Partial Public Class clsBatchCard
 
 			Dim dsTables As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTables)
-			Case TrueFalseErrorType.NoRecords, TrueFalseErrorType.Exists
+			Case TrueFalseErrorType.True, TrueFalseErrorType.False
 				Return New DataView(dsTables.Tables(0))
-			Case TrueFalseErrorType.Err
+			Case TrueFalseErrorType.Error
 				typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 				Return Nothing
 			End Select
@@ -112,9 +112,9 @@ Partial Public Class clsBatchCard
 			If bResult = True Then
 				typHistory.BatchCardID = typBatchCard.ID
 				If typBatchCard._IsPartialCompletion = True Then
-					typHistory.ActionType = ICS_Enums.eBatchCardHistoryAction.CompletePartial
+					typHistory.ActionType = eBatchCardHistoryAction.PartialCompletion
 				Else
-					typHistory.ActionType = ICS_Enums.eBatchCardHistoryAction.Complete
+					typHistory.ActionType = eBatchCardHistoryAction.Completed
 				End If
 				typHistory.UserID = typConnection.chlHandler.UserID
 				typHistory.LogWhen = Now
@@ -173,12 +173,12 @@ Partial Public Class clsBatchCard
 			'Run the check
 			Dim dsTables As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTables)
-			Case TrueFalseErrorType.NoRecords
+			Case TrueFalseErrorType.True
 				Exit Select
-			Case TrueFalseErrorType.Exists
+			Case TrueFalseErrorType.False
 				typConnection.chlHandler.MLMsg_Handler("clsBatchCard_11", MsgBoxStyle.Exclamation)
 				Return False
-			Case TrueFalseErrorType.Err
+			Case TrueFalseErrorType.Error
 				typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 				Return False
 			End Select
@@ -358,8 +358,8 @@ Partial Public Class clsBatchCard
 			Dim prd As New clsProduct
 			Dim strWarehouse As String = ""
 			Dim strProduct As String = ""
-			wh.GetDetails(lWarehouseID, strWarehouse, "", "", "", eSearchField.CurrentField, typConnection.chlHandler)
-			prd.GetDetails(lProductID, strProduct, "", "", "", eSearchField.CurrentField, typConnection.chlHandler)
+			wh.GetDetails(lWarehouseID, strWarehouse, "", "", "", eSearchField.ID, typConnection.chlHandler)
+			prd.GetDetails(lProductID, strProduct, "", "", "", eSearchField.ID, typConnection.chlHandler)
 			typConnection.chlHandler.MLMsg_Handler("clsBatchCard_1", MsgBoxStyle.Exclamation, New String(1) {strProduct, strWarehouse})
 		Catch ex As Exception
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -622,9 +622,9 @@ Partial Public Class clsBatchCard
 
 			Dim dsTables As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTables)
-			Case TrueFalseErrorType.NoRecords, TrueFalseErrorType.Exists
+			Case TrueFalseErrorType.True, TrueFalseErrorType.False
 				dvData = New DataView(dsTables.Tables(0))
-			Case TrueFalseErrorType.Err
+			Case TrueFalseErrorType.Error
 				typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 			End Select
 

@@ -20,7 +20,7 @@ Imports System.Drawing
 Imports AdvancedTextBox
 
 Partial Public Class clsBatchCard
-Inherits iGetDetails
+Implements iGetDetails
 
 ''' <summary>
 ''' Cached record-lock type, loaded on first cancellation. Zero means not yet loaded.
@@ -85,7 +85,7 @@ Private Shared _lLockTypeID As Long
             Dim dstTemp As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstTemp)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     Return True
                 Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("clsBatchCard_15", MsgBoxStyle.Exclamation, {typBatchCard.BatchNumber})
@@ -154,14 +154,14 @@ Private Shared _lLockTypeID As Long
                     ' Only items whose product group is ConceptProducts are reversed. IssueNo is
                     ' overwritten on each match, so the job keeps the last matching line's
                     ' IssueNo.
-                    If Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", , lProductsGroupID, ManageParameters.ReturnTypes.ProductTypeID)) = eProductGroups.ConceptProducts Then
+                    If Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ManageParameters.ReturnTypes.ID, lProductsGroupID, ManageParameters.ReturnTypes.NumField1)) = eProductGroups.ConceptProducts Then
                         typPickJob.PickJobLines.Add(PopulateReversalPickJobLine(.Item(index), typBatchCard.WarehouseID, typConnection))
                         typPickJob.IssueNo = .Item(index).IssueNo
                     End If
                 End With
             Next
             ' The job is inserted even when no line matched and PickJobLines is empty.
-            Return clsBatchPickJob.InsertFML_BatchPickJob(typPickJob, True, , typConnection)
+            Return clsBatchPickJob.InsertFML_BatchPickJob(typPickJob, True, False, typConnection)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -259,7 +259,7 @@ Private Shared _lLockTypeID As Long
             Dim lMasterBatchID As Long
 
             If _lLockTypeID = 0 Then
-                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.ParameterList, "105", ManageParameters.SearchParam_SortByTypes.Ordinal)
+                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, "105", ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             strUpdateSQL = "SELECT StatusID, WarehouseID, BatchNumber, ParentBatchCardID, MasterBatchID, QtyCompleted FROM "
@@ -270,7 +270,7 @@ Private Shared _lLockTypeID As Long
 
             ' A card that is not found returns False without a message.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstUpateStatus)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
@@ -300,7 +300,7 @@ Private Shared _lLockTypeID As Long
 
                         ' InProgress and Complete cards may be cancelled only while QtyCompleted
                         ' is zero. Statuses not listed here fall through to cancellation.
-                        Case eBatchCardStatus.InProgress, eBatchCardStatus.Complete
+                        Case eBatchCardStatus.InProgress, eBatchCardStatus.Completed
                             If dstUpateStatus.Tables(0).Rows(0).Item("QtyCompleted") > 0 Then
                                 ' Partially complete - inform the user
                                 typConnection.chlHandler.MLMsg_Handler("clsBatchCard_3", MsgBoxStyle.Exclamation, {strBatchNumber})
@@ -312,7 +312,7 @@ Private Shared _lLockTypeID As Long
 
             ' Batch Card Not Cancelled
             ' Check if the record is being edited by someone else
-            If clsRecordLock.CheckLock(_lLockTypeID, lBatchCardID, , typConnection, strInUseBy) <> DBConnector.TrueFalseErrorType.False Then
+            If clsRecordLock.CheckLock(_lLockTypeID, lBatchCardID, False, typConnection, strInUseBy) <> DBConnector.TrueFalseErrorType.False Then
                 typConnection.chlHandler.MLMsg_Handler("clsBatchCard_6", MsgBoxStyle.Exclamation, {strBatchNumber, strInUseBy})
                 Return False
             End If
@@ -323,7 +323,7 @@ Private Shared _lLockTypeID As Long
             dstUpateStatus = typConnection.dbcConnector.GetDataSet(strUpdateSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstUpateStatus)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
@@ -365,7 +365,7 @@ Private Shared _lLockTypeID As Long
                 strUpdateSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection)
                 dstUpateStatus = typConnection.dbcConnector.GetDataSet(strUpdateSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstUpateStatus)
-                    Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         bResult = False
                     ' No active cards remain in the master. When deleting, the master row is
@@ -480,7 +480,7 @@ Private Shared _lLockTypeID As Long
             Dim dstBatchCards As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBatchCards)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False
@@ -518,7 +518,7 @@ Private Shared _lLockTypeID As Long
                                 lMasterBatchID = dstBatchCards.Tables(0).Rows(t).Item("MasterBatchID")
                                 bResult = clsBatchCard.CancelBatchCard(dstBatchCards.Tables(0).Rows(t).Item("ID"), True, typConnection, bDeleteEntry, 0, prgProgressBar, lblProgress)
                                 If bResult = False Then Return False
-                            Case eBatchCardStatus.Complete
+                            Case eBatchCardStatus.Completed
                                 If Val(dstBatchCards.Tables(0).Rows(t).Item("QtyCompleted").ToString) = 0 Then
                                     lMasterBatchID = dstBatchCards.Tables(0).Rows(t).Item("MasterBatchID")
                                     bResult = clsBatchCard.CancelBatchCard(dstBatchCards.Tables(0).Rows(t).Item("ID"), True, typConnection, bDeleteEntry, 0, prgProgressBar, lblProgress)

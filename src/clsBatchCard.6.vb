@@ -113,7 +113,7 @@ Partial Public Class clsBatchCard
         Try
             Dim sError As String = ""
             Dim typCapacityBreach As New clsCapacityBreach
-            Dim sUOMWC As String = clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", , typFMWC.CapacityUOMID)
+            Dim sUOMWC As String = clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, typFMWC.CapacityUOMID)
             Dim decWastage As Decimal = 0
             ' Capacity is judged on the parent card's formula quantity plus wastage, not on
             ' decBatchQuantity. decBatchQuantity is only recorded as OrigQty.

@@ -79,7 +79,7 @@ Partial Public Class clsBatchCard
                 ' Nothing has been inserted yet, so returning here leaves no partial records.
                 Dim frmDet As New clsFormula
                 Dim sFormCode As String = ""
-                frmDet.GetDetails(typFormulaLine.OtherFormulaID, sFormCode, "", , , 1, typConnection.chlHandler)
+                frmDet.GetDetails(typFormulaLine.OtherFormulaID, sFormCode, "", "", "", 1, typConnection.chlHandler)
                 typConnection.chlHandler.MLMsg_Handler("clsBatchCard_4", vbExclamation, sFormCode)
                 Return False
             End If
@@ -546,14 +546,14 @@ Partial Public Class clsBatchCard
                 dsBatch = typConnection.dbcConnector.GetDataSet(sSelect)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsBatch)
-                    Case DBConnector.TrueFalseErrorType.IsTrue
+                    Case DBConnector.TrueFalseErrorType.True
                         ' On a missing record the routine exits with sTopLevelBatchNum unchanged.
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, String.Format("Could not find a valid parent record for ParentBatchID {0}", lParentBatchID), vbCritical)
                         Exit Sub
-                    Case DBConnector.TrueFalseErrorType.IsError
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                         Exit Sub
-                    Case DBConnector.TrueFalseErrorType.IsFalse
+                    Case DBConnector.TrueFalseErrorType.False
                         'Get parent BatchCard record
                         lNextParentID = CLng(dsBatch.Tables(0).Rows(0).Item("ParentBatchCardID"))
                         lCurrentParentID = lNextParentID

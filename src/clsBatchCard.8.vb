@@ -512,18 +512,18 @@ Partial Public Class clsBatchCard
         Try
             Dim strSQL As String = ""
             strSQL = "SELECT TOP 1 ID FROM WMS_PutAway WHERE BatchCardID = " & lBatchCardID
-            strSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "PUT_AWAY_STATUS", eGenericParam.Actioned, ReturnTypes.Generic, False)
+            strSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "PUT_AWAY_STATUS", ePutawayStatus.Actioned, ReturnTypes.NumField1, False)
 
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             ' Every outcome but NotExist, including a query error or an exception, returns True.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case ReturnTypes.False
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
-                Case ReturnTypes.True
+                Case TrueFalseErrorType.False
                     Return True
-                Case ReturnTypes.NotExist
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -548,12 +548,12 @@ Partial Public Class clsBatchCard
 
             ' As with put-away, only NotExist returns False. Errors return True.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case ReturnTypes.False
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
-                Case ReturnTypes.True
+                Case TrueFalseErrorType.False
                     Return True
-                Case ReturnTypes.NotExist
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception

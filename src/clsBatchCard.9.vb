@@ -149,7 +149,7 @@ Partial Public Class clsBatchCard
         Try
             ' Setup parameter 105 of RECORD_LOCK_TYPE is the batch card lock type, the same one
             ' UpdateBatchCardCosts checks.
-            clsRecordLock.UnLockRecord(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.Enum_Param_Setup, 105, SearchParam_SortByTypes.NoSort), lBatchCardID, typConnection)
+            clsRecordLock.UnLockRecord(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, 105, SearchParam_SortByTypes.ID), lBatchCardID, typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -231,7 +231,7 @@ Partial Public Class clsBatchCard
         End Try
         Return 0
     End Function
-    Public Sub Abort(ByVal typConnection As clsConnectionVars) Implements iGetDetails.Abort
+    Public Sub Abort(ByVal typConnection As clsConnectionVars)
         Try
             _bAbort = True
         Catch ex As Exception
@@ -239,11 +239,11 @@ Partial Public Class clsBatchCard
         End Try
     End Sub
     'Alterations
-    Public Sub UpdateBatchCardCosts(ByVal lstBatchCards As List(Of Long), ByVal typConnection As clsConnectionVars) Implements iGetDetails.UpdateCharges
+    Public Sub UpdateBatchCardCosts(ByVal lstBatchCards As List(Of Long), ByVal typConnection As clsConnectionVars)
         Try
             Dim strSQL As String = ""
             'Record Lock Type for Batch Card
-            Dim lRecordLockType As Long = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.Enum_Param_Setup, 105, SearchParam_SortByTypes.NoSort)
+            Dim lRecordLockType As Long = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, 105, SearchParam_SortByTypes.ID)
 
             Dim typBatchCard As cls_FML_BatchCard
             Dim strLockError As String = ""
@@ -258,7 +258,7 @@ Partial Public Class clsBatchCard
                 typBatchCard.FMWorkCentre = clsFMWorkCentre.GetFML_FMWorkCentre(typBatchCard.FMWorkCentreID, typConnection, False)
 
                 'Check for Lock/terminate before commiting a transaction.
-                If clsRecordLock.CheckLock(lRecordLockType, lstBatchCards(iBatchCard), False, typConnection, strLockError) <> TrueFalseErrorType.FalseType Then
+                If clsRecordLock.CheckLock(lRecordLockType, lstBatchCards(iBatchCard), False, typConnection, strLockError) <> TrueFalseErrorType.False Then
 
                     'Show Locked Message.
                     If strLockedBy = "" Then
@@ -334,8 +334,8 @@ Partial Public Class clsBatchCard
 
             ' Setup parameter 1 of UOM_TYPE is the master UOM type; the UOM found under it is the
             ' one whose conversion gives units per pallet.
-            lMasteruomtype = typConnection.prmParameters.GetParamID("UOM_TYPE", SearchParam_Types.Enum_Param_Setup, 1, SearchParam_SortByTypes.NoSort)
-            lMaxProdUOM = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", SearchParam_Types.Enum_Param_Setup, lMasteruomtype, SearchParam_SortByTypes.NoSort)
+            lMasteruomtype = typConnection.prmParameters.GetParamID("UOM_TYPE", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID)
+            lMaxProdUOM = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", SearchParam_Types.NumField1, lMasteruomtype, SearchParam_SortByTypes.ID)
             'Get Max Prod UOM
             If lMaxProdUOM > 0 Then
                 typMaxProdAltUOM = clsProdAltUOM.GetProdAltUOM(typConnection, -1, typBatchCard.ProductID, lMaxProdUOM)
@@ -377,9 +377,9 @@ Partial Public Class clsBatchCard
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstPackageNumberStatus)
                 ' An empty result leaves the existing count at 0.
-                Case TrueFalseErrorType.TrueType
+                Case TrueFalseErrorType.True
                     'Do nothing
-                Case TrueFalseErrorType.FalseType
+                Case TrueFalseErrorType.False
                     decNumExistingPackages = Mod_GlobalVariables.gcmlFunction.GetValue(dstPackageNumberStatus.Tables(0).Rows(0).Item("NumPackages").ToString, -1)
                     ' Compared against the rounded-up need, e.g. 6 existing numbers meet 5.61.
                     If decNumExistingPackages >= Math.Ceiling(decPackages) Then

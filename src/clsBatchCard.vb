@@ -39,10 +39,10 @@ Partial Public Class clsBatchCard
         Try
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dtsDataset)
-                    Case TrueFalseErrorType.Error_in_dataset
+                    Case TrueFalseErrorType.Error
                         'Error handler
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, vbCritical)
-                    Case TrueFalseErrorType.False_
+                    Case TrueFalseErrorType.False
                         drTemp = dtsDataset.Tables(0).Rows(lRow)
                         'Primary
                         typFML_BatchCard.ID = drTemp("ID")
@@ -244,7 +244,7 @@ Partial Public Class clsBatchCard
             If bReturn And typFML_BatchCard._IsCompletion = True Then
                 ' A completion reallocates the batches it produced. Any other save reallocates
                 ' the batches it used.
-                bReturn = clsBatchCardCompletion.ReAllocateBatches(typFML_BatchCard, typFML_BatchCard.MultipleProdFlag = TrueFalseErrorType.True_, typConnection, -1)
+                bReturn = clsBatchCardCompletion.ReAllocateBatches(typFML_BatchCard, typFML_BatchCard.MultipleProdFlag = TrueFalseErrorType.True, typConnection, -1)
             End If
 
             If bReturn And typFML_BatchCard._IsCompletion = False Then
@@ -331,9 +331,9 @@ Partial Public Class clsBatchCard
                     Dim dstCheckStatus As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dstCheckStatus)
-                        Case TrueFalseErrorType.Error_in_dataset
+                        Case TrueFalseErrorType.Error
                             bReturn = False
-                        Case TrueFalseErrorType.False_
+                        Case TrueFalseErrorType.False
                             If dstCheckStatus.Tables(0).Rows.Count = 1 Then
                                 sSQL = clsMasterBatch.GetSQL_UpdateMasterBatchStatus(typBatchCard.MasterBatchID, eMasterBatchStatus.Completed, typConnection)
                                 bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
@@ -342,7 +342,7 @@ Partial Public Class clsBatchCard
                             End If
                         ' No rows means this card's own row was not found, which is treated as
                         ' a failure and fails the save.
-                        Case TrueFalseErrorType.True_
+                        Case TrueFalseErrorType.True
                             bReturn = False
                     End Select
 

@@ -61,11 +61,11 @@ Public Class clsBatchCardCompletePart
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorHasOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                     typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.Error_False
+                Case DBConnector.TrueFalseErrorType.False
                     Populate_FML_BatchCardCompletePart = Populate_FML_BatchCardCompletePart(New DataView(dtsDataset.Tables(0)), typConnection, iRow)
             End Select
         Catch ex As Exception
@@ -368,7 +368,7 @@ typConnection As clsConnectionVars) As String
             Dim typCompletePart As cls_FML_BatchCardCompletePart
 
             ' Only an error aborts. An empty dataset falls through and the loop runs zero times.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.ErrorHasOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Exit Function
             Else

@@ -12,8 +12,8 @@ Public Class clsBatchCardCompletion
         Dim truCompletion As New cls_FML_BatchCardCompletion
         Try
             Dim eRes As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If eRes <> TrueFalseErrorType.Error_ Then                       'check if an error occurred
-                If eRes = TrueFalseErrorType.False_ Then                    'check if any records were returned
+            If eRes <> TrueFalseErrorType.Error Then                       'check if an error occurred
+                If eRes = TrueFalseErrorType.False Then                    'check if any records were returned
                     Dim row As DataRow = dtsDataset.Tables(0).Rows(lRow)    'populate a dataset row
                     truCompletion.ID = row("ID")                            'populate the variable record
                     truCompletion.WarehouseID = row("WarehouseID")                    'populate the variable record
@@ -78,7 +78,7 @@ Public Class clsBatchCardCompletion
             Dim dtsCompletion As DataSet = GetBatchCardCompletions(typBatchCard.ID, typConnection), typCompletion As cls_FML_BatchCardCompletion
             ' A query error leaves the card with an empty array, and a result with no rows also
             ' gives an empty array through the row count.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsCompletion) = TrueFalseErrorType.Error_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsCompletion) = TrueFalseErrorType.Error Then
                 ReDim typBatchCard.CompletionLines(-1)
             Else
                 ReDim typBatchCard.CompletionLines(dtsCompletion.Tables(0).Rows.Count - 1)
@@ -381,7 +381,7 @@ Public Class clsBatchCardCompletion
 
             dtsReturn = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim eres As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsReturn)
-            If eres = TrueFalseErrorType.Error_ Then
+            If eres = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return dtsReturn
             End If
@@ -411,7 +411,7 @@ Public Class clsBatchCardCompletion
             'run the query
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)    'run the query
             eResult = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If eResult = TrueFalseErrorType.Error_ Then
+            If eResult = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 GoTo EarlyExit
             End If
@@ -467,7 +467,7 @@ EarlyExit:
 
             dtsReturn = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim eres As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsReturn)
-            If eres = TrueFalseErrorType.Error_ Then
+            If eres = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return dtsReturn
             End If
@@ -677,10 +677,10 @@ EarlyExit:
             dtsBatchParts = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBatchParts)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.TrueNotError
+                Case TrueFalseErrorType.True
                     ' With no used batches there is nothing to share out, so the user is warned
                     ' and the caller gets False.
                     typConnection.chlHandler.MLMsg_Handler("clsBatchCardCompletion_1", vbExclamation)
@@ -841,9 +841,9 @@ EarlyExit:
             dtsResult = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.TrueNotError
+                Case TrueFalseErrorType.True
                     'No missing products/mixes
                     Return True
             End Select
@@ -999,15 +999,15 @@ EarlyExit:
             dtsResult = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ' No such completion exists, so the user is shown a message and nothing is
                 ' inserted.
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     MessageBox.Show("Unable to find completion line for current batch card, please contact Contoso support.")
                     Return False
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     lCompletionID = dtsResult.Tables(0).Rows(0)("ID")
             End Select
 

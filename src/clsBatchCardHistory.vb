@@ -21,7 +21,7 @@ Public Class clsBatchCardHistory
 
             ' DatasetIsEmpty is three-valued; only Fatal is reported, and True skips mapping
             ' without any message.
-            If typTrueFalse <> DBConnector.TrueFalseErrorType.Fatal Then
+            If typTrueFalse <> DBConnector.TrueFalseErrorType.Error Then
                 If typTrueFalse = DBConnector.TrueFalseErrorType.False Then
 
                     Dim dtrDataRow As DataRow

@@ -418,7 +418,7 @@ Public Class clsBatchCardLabelPrint
             If objProdTraceRule.UseByDateEnterable Then
                 If Not IsDBNull(objRow.Item("UseByDate")) Then
                     'use-by date field
-                    lGS1_ICSField_ParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", 3, ReturnTypes.Name, False)
+                    lGS1_ICSField_ParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", 3, ReturnTypes.NumField1, False)
                     strGS1_Field_Prefix = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.Value, lGS1_ICSField_ParamID, ReturnTypes.Code, False, False)
                     If strGS1_Field_Prefix <> "" Then
                         ' Dates become six digits, two each for year, month and day.
@@ -430,7 +430,7 @@ Public Class clsBatchCardLabelPrint
             If objProdTraceRule.ManufactureDateEnterable Then
                 If Not IsDBNull(objRow.Item("MfgDate")) Then
                     'manufacture date field
-                    lGS1_ICSField_ParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", 7, ReturnTypes.Name, False)
+                    lGS1_ICSField_ParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", 7, ReturnTypes.NumField1, False)
                     strGS1_Field_Prefix = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.Value, lGS1_ICSField_ParamID, ReturnTypes.Code, False, False)
                     If strGS1_Field_Prefix <> "" Then
                         sBatchBarCode &= strGS1_Field_Prefix & CType(objRow.Item("MfgDate"), Date).ToString("yyMMdd")
@@ -441,7 +441,7 @@ Public Class clsBatchCardLabelPrint
             If objProdTraceRule.BatchSerialEnterable Then
                 If objRow.Item("SerialBatch").ToString <> "" Then
                     'serial number field
-                    lGS1_ICSField_ParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", 2, ReturnTypes.Name, False)
+                    lGS1_ICSField_ParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", 2, ReturnTypes.NumField1, False)
                     strGS1_Field_Prefix = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.Value, lGS1_ICSField_ParamID, ReturnTypes.Code, False, False)
                     If strGS1_Field_Prefix <> "" Then
                         ' Only the first 30 characters are kept, so a 35-character serial loses

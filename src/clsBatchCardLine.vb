@@ -407,7 +407,7 @@ Public Class clsBatchCardLine
             sSQL = GetSQL_FML_BatchCardLine(typConnection, sCriteria)
             Dim dstView As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstView)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Try
             End Select

@@ -72,7 +72,7 @@ Public Class clsBatchCardLoadSeq
 
             Select Case CType(typConnection.dbcConnector.DatasetIsEmpty(dtsDataset), DBConnector.TrueFalseErrorType)
 
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
                     typFML_BatchCardLoadSeq = Populate_FML_BatchCardLoadSeq(dtsDataset.Tables(0).DefaultView, typConnection, lRow)
@@ -404,7 +404,7 @@ Public Class clsBatchCardLoadSeq
 
             Select Case CType(typConnection.dbcConnector.DatasetIsEmpty(dtsLoadSeq), DBConnector.TrueFalseErrorType)
 
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' This leaves the Try before the success flag is set, so the function returns
                     ' False.
@@ -438,11 +438,11 @@ Public Class clsBatchCardLoadSeq
                             End If
                             ' A load that has had usage returned is never left marked as fully
                             ' used.
-                            typLoadSeq.LoadFullyUsed = DBConnector.YesNoType.FALSE_VALUE
+                            typLoadSeq.LoadFullyUsed = DBConnector.YesNoType.No
                         Else    'Add
                             ' A load marked DoNotLoad stops the spreading. Usage still left at
                             ' that point is not written to any later load.
-                            If typLoadSeq.DoNotLoad = DBConnector.YesNoType.TRUE_VALUE Then Exit For
+                            If typLoadSeq.DoNotLoad = DBConnector.YesNoType.Yes Then Exit For
                             If fSeqUsedQty <= 0 Then Exit For
                             ' With only one load row for the part, the whole usage goes onto it,
                             ' even past its Quantity, so SeqUsedQty can exceed SeqPickedQty and
@@ -465,9 +465,9 @@ Public Class clsBatchCardLoadSeq
                         ' reopens it.
                         typLoadSeq.Quantity = typLoadSeq.SeqPickedQty - typLoadSeq.SeqUsedQty
                         If typLoadSeq.Quantity <= 0 Then
-                            typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.TRUE_VALUE
+                            typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.Yes
                         Else
-                            typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.FALSE_VALUE
+                            typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.No
                         End If
                         bReturnValue = UpdateFML_BatchCardLoadSeq(typLoadSeq, typConnection)
 
@@ -512,7 +512,7 @@ Public Class clsBatchCardLoadSeq
 
             Select Case CType(typConnection.dbcConnector.DatasetIsEmpty(dtsLoadSeq), DBConnector.TrueFalseErrorType)
 
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ' No load rows means nothing to adjust, and this counts as success.
@@ -540,9 +540,9 @@ Public Class clsBatchCardLoadSeq
 
                         typLoadSeq.Quantity = typLoadSeq.SeqPickedQty - typLoadSeq.SeqUsedQty
                         If typLoadSeq.Quantity <= 0 Then
-                            typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.TRUE_VALUE
+                            typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.Yes
                         Else
-                            typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.FALSE_VALUE
+                            typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.No
                         End If
 
                         bUpdated = UpdateFML_BatchCardLoadSeq(typLoadSeq, typConnection)

@@ -309,7 +309,7 @@ Public Class clsBatchCardMaterial
             dtsData = typConnection.dbcConnector.GetDataSet(strSQL)
 
             'If the last query failed, log the error and return an empty view
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.TrueError Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                                              typConnection.dbcConnector.GetErrorException(), vbCritical)
                 Return dtvData

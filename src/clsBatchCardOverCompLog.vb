@@ -15,7 +15,7 @@ Public Class clsBatchCardOverCompLog
         Dim salFML_BatchCardOverCompLog As cls_FML_BatchCardOverCompLog = New cls_FML_BatchCardOverCompLog
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.IS_FALSE
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         salFML_BatchCardOverCompLog.ID = .Item("ID")
                         salFML_BatchCardOverCompLog.BatchCardID = .Item("BatchCardID")
@@ -40,7 +40,7 @@ Public Class clsBatchCardOverCompLog
                     End With
                 ' The error is reported, but the caller still gets the unfilled object rather than
                 ' Nothing.
-                Case TrueFalseErrorType.ERR_ERROR
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

@@ -17,14 +17,14 @@ Public Class clsBatchCardPackage
 			' Only IS_FALSE, meaning the dataset is not empty, fills the object. Any other result
 			' returns it with its default values.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.IS_FALSE
+				Case TrueFalseErrorType.False
 					With dtsDataset.Tables(0).Rows(lRow)
 						salFML_BatchCardPackage.ID = .Item("ID")
 						salFML_BatchCardPackage.BatchCardID = .Item("BatchCardID")
 						salFML_BatchCardPackage.PackageID = .Item("PackageID")
 						salFML_BatchCardPackage.PackageNumberID = .Item("PackageNumberID")
 					End With
-				Case TrueFalseErrorType.ERR_ERROR
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End Select
 		Catch ex As Exception

@@ -152,9 +152,9 @@ Public Class clsBatchCardPartsUsed
       ds = typConnection.dbcConnector.GetDataSet(sSql)
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-        Case TrueFalseErrorType.TrueResult
+        Case TrueFalseErrorType.True
           Return True
-        Case TrueFalseErrorType.ErrorOccured
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name,
                                                typConnection.dbcConnector.GetErrorException,
                                                vbCritical)
@@ -274,7 +274,7 @@ Public Class clsBatchCardPartsUsed
     Try
       typBatchPickJob = New cls_FML_BatchPickJob
 
-      sTranslationPack = clsParamVar.GetValue(typConnection, "TRANSLATIONS", ReturnTypes.String, "Packaging", ReturnTypes.Integer, False, False)
+      sTranslationPack = clsParamVar.GetValue(typConnection, "TRANSLATIONS", ReturnTypes.Code, "Packaging", ReturnTypes.Description, False, False)
 
       For iCount = 0 To typBatchCard.CompletionPartsUsed.Count - 1
         With typBatchCard.CompletionPartsUsed(iCount)
@@ -359,7 +359,7 @@ Public Class clsBatchCardPartsUsed
 
       'Save the new pickjob
       typBatchPickJob.BatchCardID = typBatchCard.ID
-      typBatchPickJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", 2, ReturnTypes.Long, False)
+      typBatchPickJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", 2, ReturnTypes.NumField1, False)
       typBatchPickJob.PickDate = Today
       typBatchPickJob.EnteredByID = typConnection.chlHandler.UserID
       typBatchPickJob.EnteredDate = Now
@@ -408,7 +408,7 @@ Public Class clsBatchCardPartsUsed
     Try
       'Set the ReadyToLoad flag in the Batch Card Load Sequence
       '2016-01-15 Update the ready to load flag for the requested Issue Number Only
-      sSql = "UPDATE FML_BatchCardLoadSeq SET ReadyToLoad = " & YesNo.Yes & " WHERE BatchCardPartsUsedID IN "
+      sSql = "UPDATE FML_BatchCardLoadSeq SET ReadyToLoad = " & YesNoType.Yes & " WHERE BatchCardPartsUsedID IN "
       ' Only load sequence rows for this pick job's issue number are marked ready to load, and
       ' earlier issues are left as they are.
       sSql &= $" (SELECT ID FROM FML_BatchCardPartsUsed WHERE BatchCardID = {typBatchCard.ID} AND IssueNo = {typPickJob.IssueNo})"
@@ -852,7 +852,7 @@ Public Class clsBatchCardPartsUsed
       ds = typConnection.dbcConnector.GetDataSet(sSQL)
 
       ' The dataset is returned whether or not it has rows. Only an error is reported.
-      If typConnection.dbcConnector.DatasetIsEmpty(ds) = TrueFalseErrorType.ErrorOccured Then
+      If typConnection.dbcConnector.DatasetIsEmpty(ds) = TrueFalseErrorType.Error Then
         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name,
                                              typConnection.dbcConnector.GetErrorException,
                                              vbCritical)
@@ -892,7 +892,7 @@ Public Class clsBatchCardPartsUsed
       ds = typConnection.dbcConnector.GetDataSet(sSQL)
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-        Case TrueFalseErrorType.ErrorOccured
+        Case TrueFalseErrorType.Error
         Case Else
           ' An empty result still builds a view with no rows, and that gives a blank object with
           ' ID 0. On error the view has no table and Populate reports it.
@@ -937,15 +937,15 @@ Public Class clsBatchCardPartsUsed
       ds = typConnection.dbcConnector.GetDataSet(sSql)
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-        Case TrueFalseErrorType.ErrorOccured
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name,
                                                typConnection.dbcConnector.GetErrorException,
                                                vbCritical)
           Return False
         ' No match returns False and leaves ID at 0.
-        Case TrueFalseErrorType.TrueResult
+        Case TrueFalseErrorType.True
           Return False
-        Case TrueFalseErrorType.FalseResult
+        Case TrueFalseErrorType.False
           ' If more than one row matches the key, the first ID is taken.
           typPartsUsed.ID = ds.Tables(0).Rows(0).Item("ID")
           Return True

@@ -57,7 +57,7 @@ Public Class clsBatchCardPlan
 
             ' False means the dataset has rows; True_ means it has none.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Reading
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     'the dataset contains records
@@ -81,7 +81,7 @@ Public Class clsBatchCardPlan
                         typFML_BatchCardPlan._FormulaID = .Item("FormulaID") '<BatchCardDetails>
                         typFML_BatchCardPlan._ProductID = .Item("ProductID") '<BatchCardDetails>
                     End With
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
 
             End Select
 
@@ -218,11 +218,11 @@ Public Class clsBatchCardPlan
 
             Dim dtsDataset As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Reading
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     bIsOK = True
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     bIsOK = False
             End Select
         Catch ex As Exception
@@ -252,14 +252,14 @@ Public Class clsBatchCardPlan
 
             Dim dtsDataset As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Reading
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     ' If several rows share the key, only the first row returned is used. The
                     ' query has no ORDER BY, so which one that is is not fixed.
                     lFoundID = dtsDataset.Tables(0).DefaultView(0).Item("ID")
                     bIsOK = True
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     bIsOK = False
             End Select
         Catch ex As Exception
@@ -290,7 +290,7 @@ Public Class clsBatchCardPlan
 
             Dim dtsDataset As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Reading
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     lFoundID = dtsDataset.Tables(0).DefaultView(0).Item("ID")
@@ -298,7 +298,7 @@ Public Class clsBatchCardPlan
                     iDependencyDepth = dtsDataset.Tables(0).DefaultView(0).Item("DependencyDepth")
                     lBatchPlanHeaderID = dtsDataset.Tables(0).DefaultView(0).Item("BatchPlanHeaderID")
                     bIsOK = True
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     bIsOK = False
             End Select
         Catch ex As Exception

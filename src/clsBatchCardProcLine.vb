@@ -454,7 +454,7 @@ Public Class clsBatchCardProcLine
             ' column layout and a Count of 0. Nothing is returned only when an exception is
             ' thrown.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
@@ -513,7 +513,7 @@ Public Class clsBatchCardProcLine
             Else
                 'If there is a difference then we need to delete the all existing lines and resave the lines
 
-                If Not clsCommonFunctions.EqualClassValues(typConnection, typBatchCard.BatchProcLines, typBatchCard.Orig_BatchProcLines) Then
+                If Not clsCommonFunctions.EqualClassValues(typConnection, typBatchCard.BatchProcLines, typBatchCard.Orig_BatchProcLines, New List(Of String)) Then
 
                     bDeleteExisting = True
                     bMustUpdateLine = True

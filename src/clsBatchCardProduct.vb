@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 
 Public Class clsBatchCardProduct
 

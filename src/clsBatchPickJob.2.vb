@@ -19,7 +19,7 @@ Public Class cls_FML_BatchPickJob
     Public PickQty As Double
     Public OutstandingFlag As Integer = 1
     Public IssueNo As Integer  '***** V3.66.98.14
-    Public IsReversalFlag As DBConnector.YesNoType = DBConnector.YesNoType.NO   '*********** V3.66.70.23 Add Flag
+    Public IsReversalFlag As DBConnector.YesNoType = DBConnector.YesNoType.No   '*********** V3.66.70.23 Add Flag
     Public PickJobLines As New List(Of cls_FML_BatchPickJobLine)
     Public FinishedProducts As New List(Of cls_FML_BatchPickJobFinProd)   '20240122 ***
 
@@ -138,7 +138,7 @@ Public Class cls_FML_BatchPickJobLine
     Public _UOMConvQty As Decimal
     Public _ProductCode As String = ""
     Public _ProductDesc As String = ""
-    Public _ProductNonInv As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    Public _ProductNonInv As DBConnector.YesNoType = DBConnector.YesNoType.No
     Public _BinLocationID As Long
     Public _TraceabilityID As Long
 #End Region

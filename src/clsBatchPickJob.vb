@@ -3,6 +3,16 @@ Imports DBConnector
 Public Class clsBatchPickJob
     Implements AdvancedTextBox.iGetDetails
 
+    ''' <summary>
+    ''' The NumField1 of a BATCH_PICK_JOB_STATUS parameter row: a job is saved Entered (1) and
+    ''' issued at 2.
+    ''' </summary>
+    Public Enum eBatchPickJobStatus
+        Entered = 1
+        Confirmed = 2
+        Completed = 3
+    End Enum
+
 #Region "CLS_FML_BatchPickJob"
     ''' <summary>
     ''' Fills a job from row lRow of the first table. An empty dataset or an error returns a blank
@@ -15,9 +25,9 @@ Public Class clsBatchPickJob
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Exit Try
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Try
             End Select
@@ -165,11 +175,11 @@ Public Class clsBatchPickJob
                 Dim dtsPickJob As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsPickJob)
                     ' If no row comes back, IssueNo is left as it was and the save carries on.
-                    Case TrueFalseErrorType.TrueValue
-                    Case TrueFalseErrorType.ErrorValue
+                    Case TrueFalseErrorType.True
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         InsertFML_BatchPickJob = False
-                    Case TrueFalseErrorType.FalseValue
+                    Case TrueFalseErrorType.False
                         typFML_BatchPickJob.IssueNo = CInt(dtsPickJob.Tables(0).Rows(0).Item("IssueNo"))
                 End Select
             End If
@@ -849,11 +859,11 @@ ErrorHandler:
             dts = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     PopulateBins = False
                     Exit Function
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     With dts
                         tbl = .Tables(0)
                     End With
@@ -1000,9 +1010,9 @@ ErrorHandler:
         Try
             Dim strSQL As String = ""
             Dim lRecordTypeID As Long = CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE",
-                                                          ManageParameters.SearchParam_Types.Sort,
-                                                          CStr(eParameterType.LockBatchPickJob),
-                                                          ManageParameters.SearchParam_SortByTypes.Pmt))
+                                                          ManageParameters.SearchParam_Types.NumField1,
+                                                          CStr(eRecordLockType.BatchPickJob),
+                                                          ManageParameters.SearchParam_SortByTypes.ID))
 
             'Does the pick job exist?
             Dim typBatchPickJob As cls_FML_BatchPickJob = clsBatchPickJob.GetFML_BatchPickJob(lPickBatchCardID, typConnection)
@@ -1024,7 +1034,7 @@ ErrorHandler:
             Dim strError As String = ""
 
             'Is this record available to be updated?
-            If clsRecordLock.CheckLock(lRecordTypeID, typBatchPickJob.BatchCardID, False, typConnection, strLockUser, strLockLocation, 0) <> TrueFalseErrorType.FalseValue Then 'This record is not lockable- so don't lock it
+            If clsRecordLock.CheckLock(lRecordTypeID, typBatchPickJob.BatchCardID, False, typConnection, strLockUser, strLockLocation, 0) <> TrueFalseErrorType.False Then 'This record is not lockable- so don't lock it
                 typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, strLockUser)
                 Return False
             End If
@@ -1183,10 +1193,10 @@ ErrorHandler:
 
             'Is this record available to be updated?
             If clsRecordLock.CheckLock(CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE",
-                                                                     ManageParameters.SearchParam_Types.Sort,
-                                                                     CStr(eParameterType.LockBatchPickJob),
-                                                                     ManageParameters.SearchParam_SortByTypes.Pmt)),
-                         typBatchPickJob.BatchCardID, False, typConnection, strLockUser, strLockLocation, 0) <> TrueFalseErrorType.FalseValue Then
+                                                                     ManageParameters.SearchParam_Types.NumField1,
+                                                                     CStr(eRecordLockType.BatchPickJob),
+                                                                     ManageParameters.SearchParam_SortByTypes.ID)),
+                         typBatchPickJob.BatchCardID, False, typConnection, strLockUser, strLockLocation, 0) <> TrueFalseErrorType.False Then
 
                 'Yes? Then tell the user and exit the function
                 typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, strLockUser)
@@ -1209,10 +1219,10 @@ ErrorHandler:
             dtsPickJobCount = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsPickJobCount)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("clsBatchPickJob_5", MsgBoxStyle.Exclamation)
                     Return False
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -1272,14 +1282,14 @@ ErrorHandler:
             'if a match is found return True
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' Errors count as used, so a failed check blocks the reverse.
                     Return True
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
 
                     Return True
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -1320,10 +1330,10 @@ ErrorHandler:
             dtsDetails = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDetails)
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -1369,15 +1379,15 @@ ErrorHandler:
             dtsPickJob = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsPickJob)
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' Errors and exceptions report an active job, so callers do not create
                     ' another.
                     Return True
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     lPickJobID = CLng(dtsPickJob.Tables(0).Rows(0).Item("ID"))
                     Return True
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -1411,13 +1421,13 @@ ErrorHandler:
             'if this is not enabled a pick job will automatically be created if one does not exist
             If Not bPrintWithoutPick Then
                 Dim lRecordTypeID As Long = CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE",
-                                                              ManageParameters.SearchParam_Types.Sort,
-                                                              CStr(eParameterType.LockBatchPickJob),
-                                                              ManageParameters.SearchParam_SortByTypes.Pmt))
+                                                              ManageParameters.SearchParam_Types.NumField1,
+                                                              CStr(eRecordLockType.BatchPickJob),
+                                                              ManageParameters.SearchParam_SortByTypes.ID))
                 'Is this record available to be updated?
                 'Firstly check if a lock can be acquired for all of the batch cards
                 For iLoop As Integer = 0 To lstBatchCardID.Count - 1
-                    If clsRecordLock.CheckLock(lRecordTypeID, lstBatchCardID.Item(iLoop), False, typConnection, strLockUser, "", 0) <> TrueFalseErrorType.FalseValue Then 'This record is not lockable- so don't lock it
+                    If clsRecordLock.CheckLock(lRecordTypeID, lstBatchCardID.Item(iLoop), False, typConnection, strLockUser, "", 0) <> TrueFalseErrorType.False Then 'This record is not lockable- so don't lock it
                         typBatchCard.GetDetails(lstBatchCardID.Item(iLoop), strCode, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                         strCodes &= typConnection.chlHandler.GetMLMessage("clsBatchPickJob_8", {strCode, strLockUser})
                     End If

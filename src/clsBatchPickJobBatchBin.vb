@@ -354,13 +354,13 @@ Public Class clsBatchPickJobBatchBin
 			sSQL = sSQL & sSearchClause
 			Dim DS As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(DS)
-				Case DBConnector.TrueFalseErrorType.ErrorSide
+				Case DBConnector.TrueFalseErrorType.Error
 					'An error was encountered while trying the determine if the
 					'  Dataset is Empty.
 					typConnection.chlHandler.Err_Handler( _
 					 System.Reflection.MethodBase.GetCurrentMethod.Name, _
 					 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-				Case DBConnector.TrueFalseErrorType.TrueSide
+				Case DBConnector.TrueFalseErrorType.True
 					'No rows returned
 					gcmlFunction.SetDefault(DS, "")
 				Case Else
@@ -385,13 +385,13 @@ Public Class clsBatchPickJobBatchBin
 
 			' For the empty and error cases the dataset is returned without any recalculation.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(DS)
-				Case DBConnector.TrueFalseErrorType.ErrorSide
+				Case DBConnector.TrueFalseErrorType.Error
 					'An error was encountered while trying the determine if the
 					'  Dataset is Empty.
 					typConnection.chlHandler.Err_Handler( _
 					 System.Reflection.MethodBase.GetCurrentMethod.Name, _
 					 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-				Case DBConnector.TrueFalseErrorType.TrueSide
+				Case DBConnector.TrueFalseErrorType.True
 					'No rows returned
 					gcmlFunction.SetDefault(DS, "")
 				Case Else

@@ -13,37 +13,37 @@ Public Class clsBatchPickJobLine
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.True_
+                Case DBConnector.TrueFalseErrorType.True
                     '//No Rows
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
                     With typFML_BatchPickJobLine
                         With dtsDataset.Tables(0).Rows(lRow)
                             ' CLng, CDbl and CInt throw on a null column, which ends in the Catch.
                             ' The Val fields give 0 for a null or blank value instead.
-                            .ID = CLng(.Item("ID"))
-                            .LineNumber = .Item("LineNumber").ToString
-                            .BatchPickJobID = CLng(.Item("BatchPickJobID"))
-                            .ProductID = CLng(.Item("ProductID"))
-                            .ProductUOMID = CLng(.Item("ProductUOMID"))
-                            .MixName = .Item("MixName").ToString
-                            .Quantity = CDbl(.Item("Quantity"))
-                            .SOHQuantity = CDbl(.Item("SOHQuantity"))
-                            .IsPackaging = CInt(.Item("IsPackaging"))
-                            .IsPrePack = CInt(.Item("IsPrePack"))
-                            .NeededQty = CDbl(.Item("NeededQty"))
-                            .NeededSOHQty = CDbl(.Item("NeededSOHQty"))
-                            .PendingQty = CDbl(.Item("PendingQty"))
-                            ._UOMConvQty = gcmlFunction.GetValue(.Item("UOMConvQty").ToString, 6)
-                            ._ProductCode = .Item("ProductCode").ToString
-                            ._ProductDesc = .Item("ProductDesc").ToString
-                            ._ProductNonInv = Val(.Item("ProductNonInv").ToString)
-                            ._BinLocationID = Val(.Item("BinLocationID").ToString)
-                            ._TraceabilityID = Val(.Item("TraceabilityID").ToString)
+                            typFML_BatchPickJobLine.ID = CLng(.Item("ID"))
+                            typFML_BatchPickJobLine.LineNumber = .Item("LineNumber").ToString
+                            typFML_BatchPickJobLine.BatchPickJobID = CLng(.Item("BatchPickJobID"))
+                            typFML_BatchPickJobLine.ProductID = CLng(.Item("ProductID"))
+                            typFML_BatchPickJobLine.ProductUOMID = CLng(.Item("ProductUOMID"))
+                            typFML_BatchPickJobLine.MixName = .Item("MixName").ToString
+                            typFML_BatchPickJobLine.Quantity = CDbl(.Item("Quantity"))
+                            typFML_BatchPickJobLine.SOHQuantity = CDbl(.Item("SOHQuantity"))
+                            typFML_BatchPickJobLine.IsPackaging = CInt(.Item("IsPackaging"))
+                            typFML_BatchPickJobLine.IsPrePack = CInt(.Item("IsPrePack"))
+                            typFML_BatchPickJobLine.NeededQty = CDbl(.Item("NeededQty"))
+                            typFML_BatchPickJobLine.NeededSOHQty = CDbl(.Item("NeededSOHQty"))
+                            typFML_BatchPickJobLine.PendingQty = CDbl(.Item("PendingQty"))
+                            typFML_BatchPickJobLine._UOMConvQty = gcmlFunction.GetValue(.Item("UOMConvQty").ToString, 6)
+                            typFML_BatchPickJobLine._ProductCode = .Item("ProductCode").ToString
+                            typFML_BatchPickJobLine._ProductDesc = .Item("ProductDesc").ToString
+                            typFML_BatchPickJobLine._ProductNonInv = Val(.Item("ProductNonInv").ToString)
+                            typFML_BatchPickJobLine._BinLocationID = Val(.Item("BinLocationID").ToString)
+                            typFML_BatchPickJobLine._TraceabilityID = Val(.Item("TraceabilityID").ToString)
 
                         End With
                     End With
 
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(If(MethodBase.GetCurrentMethod Is Nothing, "Anonymous Method", MethodBase.GetCurrentMethod.Name), typConnection.dbcConnector.GetErrorException, vbCritical)
 
             End Select
@@ -468,7 +468,7 @@ Public Class clsBatchPickJobLine
             ' Else and is still returned.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFML_BatchPickJob)
 
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(If(MethodBase.GetCurrentMethod Is Nothing, "Anonymous Method", MethodBase.GetCurrentMethod.Name), typConnection.dbcConnector.GetErrorException(), vbCritical)
 
                 Case Else
@@ -603,9 +603,9 @@ Public Class clsBatchPickJobLine
             Dim dtsFML_BatchPickJobLine As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFML_BatchPickJobLine)
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(If(MethodBase.GetCurrentMethod Is Nothing, "Anonymous Method", MethodBase.GetCurrentMethod.Name), typConnection.dbcConnector.GetErrorException(), vbCritical)
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
 
                     'get the bin lines
                     Dim dtsBinLines As DataSet = clsBatchPickJobBatchBin.GetFML_BatchPickJobBatchBin(typBatchPickJob.ID, typBatchPickJob.StatusID, typConnection)

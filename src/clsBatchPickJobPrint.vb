@@ -72,7 +72,7 @@ Public Class clsBatchPickJobPrint
                 'Return false if there are no lines to print
                 'There should be no pick completed with no lines being issued in batch pick
                 'Stockdept which progamically entered straight to pick completed should not be printed
-                If typConnection.dbcConnector.DatasetIsEmpty(_dtsPickLines) = DBConnector.TrueFalseErrorType.DatasetNotEmpty Then
+                If typConnection.dbcConnector.DatasetIsEmpty(_dtsPickLines) = DBConnector.TrueFalseErrorType.False Then
                     Dim dtvPartlines As New DataView(_dtsPickLines.Tables(0))
                     dtvPartlines.RowFilter = "Quantity > 0"
                     If dtvPartlines.Count > 0 Then
@@ -279,16 +279,16 @@ Public Class clsBatchPickJobPrint
             dtsTemp = typConnection.prmParameters.GetParamDataset(sFormatName, True)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' On an error or an empty result, the previous cache and format name are kept.
                     ' The next instance then tries to load again.
                     Exit Sub
 
-                Case DBConnector.TrueFalseErrorType.DatasetEmpty
+                Case DBConnector.TrueFalseErrorType.True
                     Exit Sub
 
-                Case DBConnector.TrueFalseErrorType.DatasetNotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     ' The language is recorded so a change of language reloads the formats.
                     _lLastLanguageID = typConnection.chlHandler.Language.CurrentLanguageID
 
@@ -342,17 +342,17 @@ Public Class clsBatchPickJobPrint
 
             ' A product group can name its own format through a ParamDescHeader ID. Without one,
             ' or when its name is empty, the default format name is kept.
-            lPickSlipFmlDefinitionID = gcmlFunction.GetValue(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP_FORMULA", ManageParameters.ReturnTypes.ParentID, _typBatchCard._ProductGroupID, ManageParameters.ReturnTypes.NumField1), -1)
+            lPickSlipFmlDefinitionID = gcmlFunction.GetValue(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP_FORMULA", ManageParameters.ReturnTypes.ID, _typBatchCard._ProductGroupID, ManageParameters.ReturnTypes.NumField1), -1)
             If lPickSlipFmlDefinitionID > 0 Then
                 sSQL = "SELECT ParamName as Param FROM ParamDescHeader WHERE ID = " & lPickSlipFmlDefinitionID
 
                 Dim dts As DataSet
                 dts = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                    Case DBConnector.TrueFalseErrorType.DatasetEmpty
-                    Case DBConnector.TrueFalseErrorType.ErrorOccured
+                    Case DBConnector.TrueFalseErrorType.True
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                    Case DBConnector.TrueFalseErrorType.DatasetNotEmpty
+                    Case DBConnector.TrueFalseErrorType.False
                         If Not dts.Tables(0).Rows(0).Item("Param").ToString = "" Then
                             sFormatName = dts.Tables(0).Rows(0).Item("Param")
                         End If
@@ -378,10 +378,10 @@ Public Class clsBatchPickJobPrint
                 _sPending = "Pending"
             End If
 
-            typProduct.GetDetails(_typBatchCard.ProductID, _sProductCode, _sProductDesc,,, AdvancedTextBox.eSearchField.ID_Field, typConnection.chlHandler)
-            typWorkCentre.GetDetails(_typBatchCard.FMWorkCentreID, _sWorkCentreCode, _sWorkCentreDesc,,, AdvancedTextBox.eSearchField.ID_Field, typConnection.chlHandler)
-            typFormula.GetDetails(_typBatchCard.FormulaID, _sFormulaCode, _sFormulaDesc,,, AdvancedTextBox.eSearchField.ID_Field, typConnection.chlHandler)
-            typCurrentUser.GetDetails(typConnection.chlHandler.UserID, "", _sCurrentUser,,, AdvancedTextBox.eSearchField.ID_Field, typConnection.chlHandler)
+            typProduct.GetDetails(_typBatchCard.ProductID, _sProductCode, _sProductDesc, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
+            typWorkCentre.GetDetails(_typBatchCard.FMWorkCentreID, _sWorkCentreCode, _sWorkCentreDesc, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
+            typFormula.GetDetails(_typBatchCard.FormulaID, _sFormulaCode, _sFormulaDesc, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
+            typCurrentUser.GetDetails(typConnection.chlHandler.UserID, "", _sCurrentUser,,, AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
             lProductGroup = clsProduct.GetProductGroupID(_typBatchCard.ProductID, typConnection)
             typProductGroupParam = typConnection.prmParameters.GetParamClass("PRODUCT_GROUP", lProductGroup)
@@ -408,7 +408,7 @@ Public Class clsBatchPickJobPrint
             GetBinDetails(typConnection)
             'Get the parent details if the product of the batch card is a child
             If typProductGroupParam.FlagField2 = 0 And typProductGroupParam.FlagField4 = 0 AndAlso typConnection.prmParameters.GetParamClass("PRODUCT_GROUP_FORMULA", _
-                                                                ManageParameters.SearchParam_SortByTypes.ByID, _
+                                                                ManageParameters.SearchParam_SortByTypes.ID, _
                                                                 lProductGroup).FlagField2 = 1 Then
                 GetParentPartsList(_typBatchCard, typConnection)
             End If
@@ -560,7 +560,7 @@ Public Class clsBatchPickJobPrint
             stbHeader.Replace("%WorkCentreDesc%", System.Web.HttpUtility.HtmlEncode(_sWorkCentreDesc))
             stbHeader.Replace("%BatchNumber%", System.Web.HttpUtility.HtmlEncode(_typBatchCard.BatchNumber))
             stbHeader.Replace("%WIPLocation%", System.Web.HttpUtility.HtmlEncode(_typWIPBinLocation.Code))
-            typCurrentUser.GetDetails(_typPickJob.EnteredByID, "", sCurrentUserName, , , AdvancedTextBox.eSearchField.ID_Field, typConnection.chlHandler)
+            typCurrentUser.GetDetails(_typPickJob.EnteredByID, "", sCurrentUserName, , , AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             stbHeader.Replace("%EnteredByName%", System.Web.HttpUtility.HtmlEncode(sCurrentUserName))
 
             sHeader = stbHeader.ToString
@@ -777,7 +777,7 @@ Public Class clsBatchPickJobPrint
                     stbLines.Replace("%UOM%", System.Web.HttpUtility.HtmlEncode(.Item("ProductUOMCode").ToString))
                     stbLines.Replace("%FML_Percent%", typConnection.mlpProcessor.FormatNumber(GetFormulaLineQty(_iLineCounter, typConnection), "Round_4"))
                     stbLines.Replace("%StorageQty%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(decStorage_Qty, "Integer")))
-                    stbLines.Replace("%STORAGE_UOM%", System.Web.HttpUtility.HtmlEncode(clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", , .Item("Storage_UOMID"))))
+                    stbLines.Replace("%STORAGE_UOM%", System.Web.HttpUtility.HtmlEncode(clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, .Item("Storage_UOMID"))))
                     stbLines.Replace("%SOHExtraQty%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(decSOHExtraQty, "Round_3")))
                     stbLines.Replace("%StorageConversionQty%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(CDbl(.Item("StorageConversionQty")), "Decimal")))
 
@@ -965,10 +965,10 @@ Public Class clsBatchPickJobPrint
                 With _dtsPickLines.Tables(0).Rows(_iLineCounter)
                     stbLines.Replace("%UOM%", System.Web.HttpUtility.HtmlEncode(.Item("ProductUOMCode").ToString))
                     stbLines.Replace("%SOHQuantity%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(decSOH_Qty, "Round_3")))
-                    stbLines.Replace("%SOH_UOM%", System.Web.HttpUtility.HtmlEncode(clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", , .Item("SOH_UOMID"))))
+                    stbLines.Replace("%SOH_UOM%", System.Web.HttpUtility.HtmlEncode(clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, .Item("SOH_UOMID"))))
 
                     stbLines.Replace("%StorageQty%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(decStorage_Qty, "Integer")))
-                    stbLines.Replace("%STORAGE_UOM%", System.Web.HttpUtility.HtmlEncode(clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", , .Item("Storage_UOMID"))))
+                    stbLines.Replace("%STORAGE_UOM%", System.Web.HttpUtility.HtmlEncode(clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, .Item("Storage_UOMID"))))
 
                     stbLines.Replace("%SOHExtraQty%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(decSOHExtraQty, "Round_3")))
                     stbLines.Replace("%StorageConversionQty%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(CDbl(.Item("StorageConversionQty")), "Decimal")))
@@ -1011,10 +1011,10 @@ Public Class clsBatchPickJobPrint
 
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.DatasetEmpty
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.DatasetNotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     row.Item("SOH_UOMID") = dts.Tables(0).Rows(0).Item("SOH_UOMID")
                     row.Item("Storage_UOMID") = dts.Tables(0).Rows(0).Item("Storage_UOMID")
                     row.Item("StorageConversionQty") = gcmlFunction.GetValue(dts.Tables(0).Rows(0).Item("ConversionQty").ToString, 6)
@@ -1375,7 +1375,7 @@ Public Class clsBatchPickJobPrint
             _dtsPickLines = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(_dtsPickLines)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     typConnection.dbcConnector.ClearErrorException()
                 Case Else
@@ -1418,7 +1418,7 @@ Public Class clsBatchPickJobPrint
 
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case Else
@@ -1663,7 +1663,7 @@ Public Class clsBatchPickJobPrint
             _typParentBatch = typParentBatch
             ' The parent product code is used in the blend subtotal and the mix labels of parent
             ' rows.
-            typProduct.GetDetails(typParentBatch.ProductID, typParentBatch._ProductCode, typParentBatch._ProductDesc, , , AdvancedTextBox.eSearchField.ID_Field, typConnection.chlHandler)
+            typProduct.GetDetails(typParentBatch.ProductID, typParentBatch._ProductCode, typParentBatch._ProductDesc, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             If _bPrintProcedure Then
                 With typProcLine
                     ._ReferenceCode = typParentBatch._ProductCode

@@ -47,25 +47,25 @@ Public Class clsBatchPlanAdvanceDays
       If WIPAdvanceDays = 0 Then WIPAdvanceDays = _iDefaultAdvanceDays
 
       ' Each label falls back to its English text when no translation is found.
-      _sFinishedGoods = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.ByGroup, "Finished Goods")
+      _sFinishedGoods = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Finished Goods")
       If _sFinishedGoods = "" Then _sFinishedGoods = "Finished Goods"
 
-      _sRawMaterials = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.ByGroup, "Raw Materials")
+      _sRawMaterials = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Raw Materials")
       If _sRawMaterials = "" Then _sRawMaterials = "Raw Materials"
 
-      _sPackaging = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.ByGroup, "Packaging materials")
+      _sPackaging = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Packaging materials")
       If _sPackaging = "" Then _sPackaging = "Packaging materials"
 
-      _sPrePacks = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.ByGroup, "Pre Packaged items")
+      _sPrePacks = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Pre Packaged items")
       If _sPrePacks = "" Then _sPrePacks = "Pre Packaged items"
 
-      _sBlend = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.ByGroup, "Blends")
+      _sBlend = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Blends")
       If _sBlend = "" Then _sBlend = "Blends"
 
-      _sPreWeigh = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.ByGroup, "Pre-Weighs")
+      _sPreWeigh = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Pre-Weighs")
       If _sPreWeigh = "" Then _sPreWeigh = "Pre-Weighs"
 
-      _sQATestInterval = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.ByGroup, "Quality Assurance test interval")
+      _sQATestInterval = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Quality Assurance test interval")
       If _sQATestInterval = "" Then _sQATestInterval = "Quality Assurance test interval"
 
     Catch ex As Exception

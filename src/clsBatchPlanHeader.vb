@@ -31,7 +31,7 @@ Public Class clsBatchPlanHeader
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.Abnormal
+                Case TrueFalseErrorType.Error
                     With typConnection
                         .chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End With
@@ -113,7 +113,7 @@ Public Class clsBatchPlanHeader
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 ' On a DB error lFoundID is left as the caller passed it and False is returned,
                 ' the same as not found.
-                Case TrueFalseErrorType.Abnormal
+                Case TrueFalseErrorType.Error
                     With typConnection
                         .chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End With

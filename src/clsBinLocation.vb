@@ -177,12 +177,12 @@ Public Class clsBinLocation
             sSQL = GetSQL_WMS_BinLocation(typConnection, sCondition)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(sSQL))
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.IsTrue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -209,12 +209,12 @@ Public Class clsBinLocation
             sSQL = GetSQL_WMS_BinLocation(typConnection, sCondition)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(sSQL))
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.IsTrue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -235,12 +235,12 @@ Public Class clsBinLocation
             sSQL = sSQL & " AND ID <> " & lExceptID
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(sSQL))
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.IsTrue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -266,8 +266,8 @@ Public Class clsBinLocation
 
         Try
             resDataset = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If resDataset <> DBConnector.TrueFalseErrorType.ErrorOccurred Then
-                If resDataset = DBConnector.TrueFalseErrorType.IsFalse Then
+            If resDataset <> DBConnector.TrueFalseErrorType.Error Then
+                If resDataset = DBConnector.TrueFalseErrorType.False Then
                     For Each dtrData As DataRow In dtsDataset.Tables(0).Rows
 
                         typBinLocation = New cls_WMS_BinLocation
@@ -609,7 +609,7 @@ Public Class clsBinLocation
 
             'Build Select query
             sSQL = ""
-            If eSearch <> AdvancedTextBox.eSearchField.Search_ID Then sSQL = sSQL & " SELECT TOP 2 * FROM ("
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then sSQL = sSQL & " SELECT TOP 2 * FROM ("
             sSQL = sSQL & " SELECT "
             sSQL = sSQL & "  [WMS_BinLocation].[ID], "    '1
             sSQL = sSQL & "  [WMS_BinLocation].[BinTypeID], "
@@ -620,7 +620,7 @@ Public Class clsBinLocation
             sSQL = sSQL & " LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID]"
             sSQL = sSQL & " AND [WMS_BinLocation_ML].[LanguageID] = " & chlHandler.Language.CurrentLanguageID & " " & vbNewLine
             'Decide how to find Bin
-            If eSearch = AdvancedTextBox.eSearchField.Search_ID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 'Find bin based on ID
                 sSQL = sSQL & " WHERE [WMS_BinLocation].[ID] = " & lID
 
@@ -632,9 +632,9 @@ Public Class clsBinLocation
                 sSQL = sSQL & " WHERE "
 
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.Search_Code
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL = sSQL & " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case AdvancedTextBox.eSearchField.Search_Description
+                    Case AdvancedTextBox.eSearchField.Description
                         sSQL = sSQL & " Description = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
 
@@ -671,12 +671,12 @@ Public Class clsBinLocation
 
             'Check result
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.IsTrue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     'If more than 1 record then error
                     If dtsData.Tables(0).Rows.Count > 1 Then
                         Return False

@@ -74,7 +74,7 @@ Public Class clsBinLocationByAisle
         Try
             Dim clsManageParameters As New ManageParameters.clsManageParameters
             clsManageParameters.CentralHandler = chlHandler
-            Dim typConnection As clsConnectionVars = InitialiseConnectionVar(chlHandler, chlHandler.DatabaseObject, chlHandler.MultiLingualObject, clsManageParameters)
+            Dim typConnection As clsConnectionVars = clsCommonFunctions.InitialiseConnectionVar(chlHandler, chlHandler.DatabaseObject, chlHandler.MultiLingualObject, clsManageParameters)
             ' The grid settings row named 'frmBinLocationsbyAisleListbox' must exist, because it
             ' supplies the aisle query.
             typReturnMe = clsGridInfo.GetSQLStatement("WHERE Name = 'frmBinLocationsbyAisleListbox'", typConnection)

@@ -34,39 +34,39 @@ Public Class clsBinLocationTypeVar
 
                 If .Count = 1 Then
                     Select Case eReturnField
-                        Case ManageParameters.ReturnTypes.FieldDescription
+                        Case ManageParameters.ReturnTypes.Description
                             strResult = .Item(0)("Description").ToString
-                        Case ManageParameters.ReturnTypes.FieldID
+                        Case ManageParameters.ReturnTypes.ID
                             strResult = .Item(0)("ID").ToString
-                        Case ManageParameters.ReturnTypes.FieldNumField1
+                        Case ManageParameters.ReturnTypes.NumField1
                             strResult = .Item(0)("NumField1").ToString
-                        Case ManageParameters.ReturnTypes.FieldNumField2
+                        Case ManageParameters.ReturnTypes.NumField2
                             strResult = .Item(0)("NumField2").ToString
-                        Case ManageParameters.ReturnTypes.FieldNumField3
+                        Case ManageParameters.ReturnTypes.NumField3
                             strResult = .Item(0)("NumField3").ToString
-                        Case ManageParameters.ReturnTypes.FieldNumField4
+                        Case ManageParameters.ReturnTypes.NumField4
                             strResult = .Item(0)("NumField4").ToString
-                        Case ManageParameters.ReturnTypes.FieldNumField5
+                        Case ManageParameters.ReturnTypes.NumField5
                             strResult = .Item(0)("NumField5").ToString
-                        Case ManageParameters.ReturnTypes.FieldFlagField1
+                        Case ManageParameters.ReturnTypes.FlagField1
                             strResult = .Item(0)("FlagField1").ToString
-                        Case ManageParameters.ReturnTypes.FieldFlagField2
+                        Case ManageParameters.ReturnTypes.FlagField2
                             strResult = .Item(0)("FlagField2").ToString
-                        Case ManageParameters.ReturnTypes.FieldFlagField3
+                        Case ManageParameters.ReturnTypes.FlagField3
                             strResult = .Item(0)("FlagField3").ToString
-                        Case ManageParameters.ReturnTypes.FieldFlagField4
+                        Case ManageParameters.ReturnTypes.FlagField4
                             strResult = .Item(0)("FlagField4").ToString
-                        Case ManageParameters.ReturnTypes.FieldFlagField5
+                        Case ManageParameters.ReturnTypes.FlagField5
                             strResult = .Item(0)("FlagField5").ToString
-                        Case ManageParameters.ReturnTypes.FieldTextField1
+                        Case ManageParameters.ReturnTypes.TextField1
                             strResult = .Item(0)("TextField1").ToString
-                        Case ManageParameters.ReturnTypes.FieldTextField2
+                        Case ManageParameters.ReturnTypes.TextField2
                             strResult = .Item(0)("TextField2").ToString
-                        Case ManageParameters.ReturnTypes.FieldTextField3
+                        Case ManageParameters.ReturnTypes.TextField3
                             strResult = .Item(0)("TextField3").ToString
-                        Case ManageParameters.ReturnTypes.FieldTextField4
+                        Case ManageParameters.ReturnTypes.TextField4
                             strResult = .Item(0)("TextField4").ToString
-                        Case ManageParameters.ReturnTypes.FieldTextField5
+                        Case ManageParameters.ReturnTypes.TextField5
                             strResult = .Item(0)("TextField5").ToString
                     End Select
                 End If

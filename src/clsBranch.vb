@@ -241,7 +241,7 @@ Public Class clsBranch
         End Try
     End Function
 
-    Public Shared Function UpdateBranch(ByVal typBranch As cls_Branch, ByVal typConnection As clsConnectionVars, Optional ByVal eMode As LANTAVIA_Enums.enumFormOpeningMode = LANTAVIA_Enums.enumFormOpeningMode.AddMode) As Boolean
+    Public Shared Function UpdateBranch(ByVal typBranch As cls_Branch, ByVal typConnection As clsConnectionVars, Optional ByVal eMode As ICS_Enums.enumFormOpeningMode = ICS_Enums.enumFormOpeningMode.AddMode) As Boolean
         Dim blnReturn As Boolean = False
         Try
             Dim sSQL As String = ""
@@ -323,8 +323,8 @@ Public Class clsBranch
                     ' in the session, so any insert placed between them would change the ID the
                     ' e-mails and phones receive.
                     sSQL += "SET @BranchID = @@IDENTITY " & vbNewLine
-                    sSQL += SaveEmails(typBranch, typConnection, LANTAVIA_Enums.enumFormOpeningMode.AddMode) & vbNewLine
-                    sSQL += SaveTelephoneNumbers(typBranch, typConnection, LANTAVIA_Enums.enumFormOpeningMode.AddMode) & vbNewLine
+                    sSQL += SaveEmails(typBranch, typConnection, ICS_Enums.enumFormOpeningMode.AddMode) & vbNewLine
+                    sSQL += SaveTelephoneNumbers(typBranch, typConnection, ICS_Enums.enumFormOpeningMode.AddMode) & vbNewLine
 
                     blnReturn = .dbcConnector.ExecTransaction(sSQL)
                 End If
@@ -345,7 +345,7 @@ Public Class clsBranch
         Return blnReturn
     End Function
 
-    Public Shared Function SaveEmails(ByVal typBranch As cls_Branch, ByVal typConnection As clsConnectionVars, Optional ByVal eMode As LANTAVIA_Enums.enumFormOpeningMode = LANTAVIA_Enums.enumFormOpeningMode.AddMode) As String
+    Public Shared Function SaveEmails(ByVal typBranch As cls_Branch, ByVal typConnection As clsConnectionVars, Optional ByVal eMode As ICS_Enums.enumFormOpeningMode = ICS_Enums.enumFormOpeningMode.AddMode) As String
         Dim i As Integer
         SaveEmails = ""
         Try
@@ -355,7 +355,7 @@ Public Class clsBranch
                     .ReferenceID = typBranch.ID
                     ' In add mode the child SQL points to the @BranchID variable, not to a literal
                     ' ID, so the batch must declare it.
-                    If eMode = LANTAVIA_Enums.enumFormOpeningMode.AddMode Then
+                    If eMode = ICS_Enums.enumFormOpeningMode.AddMode Then
                         ._SQL_ReferenceID = "@BranchID"
                     End If
                     ' A zero branch ID means a new branch, so existing child IDs are cleared and
@@ -372,7 +372,7 @@ Public Class clsBranch
         End Try
     End Function
 
-    Public Shared Function SaveTelephoneNumbers(ByVal typBranch As cls_Branch, ByVal typConnection As clsConnectionVars, Optional ByVal eMode As LANTAVIA_Enums.enumFormOpeningMode = LANTAVIA_Enums.enumFormOpeningMode.AddMode) As String
+    Public Shared Function SaveTelephoneNumbers(ByVal typBranch As cls_Branch, ByVal typConnection As clsConnectionVars, Optional ByVal eMode As ICS_Enums.enumFormOpeningMode = ICS_Enums.enumFormOpeningMode.AddMode) As String
         Dim i As Integer
         SaveTelephoneNumbers = ""
         Try
@@ -380,7 +380,7 @@ Public Class clsBranch
                 With typBranch.Telephone(i)
                     .ReferenceType = ReferenceType.BRANCH
                     .ReferenceID = typBranch.ID
-                    If eMode = LANTAVIA_Enums.enumFormOpeningMode.AddMode Then
+                    If eMode = ICS_Enums.enumFormOpeningMode.AddMode Then
                         ._SQL_ReferenceID = "@BranchID"
                     End If
                     If typBranch.ID = 0 Then

@@ -154,12 +154,12 @@ Public Class clsBranch_ML
             sSQLcmd = GetSQL_Branch_ML(typConnection, " WHERE [BranchID] = " & lBranchID & " AND [LanguageID] = " & iLanguageID)
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQLcmd)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConst.enuDataState.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConst.enuDataState.Filled
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConst.enuDataState.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception

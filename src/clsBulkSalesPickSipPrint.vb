@@ -136,9 +136,9 @@ Public Class clsBulkSalesPickSipPrint
             Dim objWarehouse As New clsWarehouse
             Dim objPrincipal As New clsPrincipal
             _typWarehouse.ID = typBulkPickSlip.WarehouseID
-            objWarehouse.GetDetails(typBulkPickSlip.WarehouseID, _typWarehouse.Code, _typWarehouse.Description, "", "", AdvancedTextBox.eSearchField.eID, typConnection.chlHandler)
+            objWarehouse.GetDetails(typBulkPickSlip.WarehouseID, _typWarehouse.Code, _typWarehouse.Description, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             _typCustomer.ID = typBulkPickSlip.CustomerID
-            objPrincipal.GetDetails(typBulkPickSlip.CustomerID, _typCustomer.DebtorNo, _typCustomer.DebtorName, "", "", AdvancedTextBox.eSearchField.eID, typConnection.chlHandler)
+            objPrincipal.GetDetails(typBulkPickSlip.CustomerID, _typCustomer.DebtorNo, _typCustomer.DebtorName, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
             _bIsReprint = bIsReprint
             _sReprinted = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.CODE, "Reprint", ManageParameters.SearchParam_SortByTypes.CODE)

@@ -15,7 +15,7 @@ Public Class clsCNBarcodeScanFileLines
 
    ' check the dataset has info
    Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-    Case TrueFalseErrorType.FALSE
+    Case TrueFalseErrorType.False
      ' dataset has data
      With dtsDataset.Tables(0).Rows(lRow)
 
@@ -31,7 +31,7 @@ Public Class clsCNBarcodeScanFileLines
       typTMS_CNBarcodeScanFileLines.Scanned = .Item("Scanned")
 
      End With
-    Case TrueFalseErrorType.ERR
+    Case TrueFalseErrorType.Error
      typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
     Case Else
      ' do nothing, dataset is empty

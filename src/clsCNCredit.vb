@@ -37,9 +37,9 @@ Public Class clsCNCredit
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Err_True
+                Case TrueFalseErrorType.True
                     ' no data in dataset : do nothing
-                Case TrueFalseErrorType.Err_False
+                Case TrueFalseErrorType.False
                     Dim drRow As DataRow
                     drRow = dtsDataset.Tables(0).Rows(lRow)
                     typTMS_CNCredit.ID = drRow.Item("ID")
@@ -76,7 +76,7 @@ Public Class clsCNCredit
                     typTMS_CNCredit.CustomerContactName = drRow.Item("CustomerContactName").ToString
                     typTMS_CNCredit.CustomerName = drRow.Item("CustomerName").ToString
 
-                Case TrueFalseErrorType.Err_Error
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -143,7 +143,7 @@ Public Class clsCNCredit
                 'Get ConsignCreditNo
                 sSQL = "SELECT ConsignCreditNo FROM TMS_CNCredit WHERE ID = " & CStr(typTMS_CNCredit.ID)
                 Dim dts_GetID As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
-                If typConnection.dbcConnector.DatasetIsEmpty(dts_GetID) = TrueFalseErrorType.Err_False Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dts_GetID) = TrueFalseErrorType.False Then
                     sConsignCreditNo = dts_GetID.Tables(0).Rows(0).Item("ConsignCreditNo").ToString
                 End If
             Else
@@ -430,13 +430,13 @@ Public Class clsCNCredit
             Dim dtsDataSet As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataSet)
-                Case TrueFalseErrorType.Err_Error
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                         chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.Err_True
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.Err_False
+                Case TrueFalseErrorType.False
                     ' Two rows mean the code is not unique, so nothing is filled in and False is
                     ' returned.
                     If dtsDataSet.Tables(0).Rows.Count > 1 Then

@@ -18,8 +18,8 @@ Public Class clsCNCreditLine
         Dim typTMS_CNCreditLine As New cls_TMS_CNCreditLine
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueValue
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typTMS_CNCreditLine.ID = .Item("ID")
                         typTMS_CNCreditLine.CNCreditID = .Item("CNCreditID")
@@ -38,7 +38,7 @@ Public Class clsCNCreditLine
                         ' table.
                         typTMS_CNCreditLine._GLAccountID = .Item("GLAccountID")
                     End With
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
@@ -255,9 +255,9 @@ Public Class clsCNCreditLine
             dtsDataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case DBConnector.TrueFalseErrorType.TrueValue
-                Case DBConnector.TrueFalseErrorType.FalseValue
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)

@@ -8,7 +8,7 @@ Public Class clsCNImportExceptions
 
          Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-            Case DBConnector.TrueFalseErrorType.tfFalse
+            Case DBConnector.TrueFalseErrorType.False
 
                ' lRow picks which row to load. The default 0 loads the first row.
                With dtsDataset.Tables(0).Rows(lRow)
@@ -27,11 +27,11 @@ Public Class clsCNImportExceptions
                   typTMS_CNImportExceptions.IsExceptionCleared = .Item("IsExceptionCleared")
                End With
 
-            Case DBConnector.TrueFalseErrorType.tfTrue
+            Case DBConnector.TrueFalseErrorType.True
                '-----------------------
                'No Records
 
-            Case DBConnector.TrueFalseErrorType.tfError
+            Case DBConnector.TrueFalseErrorType.Error
                '-----------------------
                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 
@@ -258,7 +258,7 @@ Public Class clsCNImportExceptions
          ' the SQL, and the caller executes it.
          sSQL = " UPDATE [TMS_CNImportExceptions] "
          sSQL += " SET "
-         sSQL += " [IsExceptionCleared] = " & DBConnector.YesNoType.yntYes
+         sSQL += " [IsExceptionCleared] = " & DBConnector.YesNoType.Yes
          sSQL += " WHERE "
          sSQL += " [ConsignmentID] "
          sSQL += " = "
@@ -378,18 +378,18 @@ Public Class clsCNImportExceptions
 
          sSQL = "SELECT TOP 1 ID FROM TMS_CNImportExceptions "
          sSQL += " WHERE ConsignmentID = " & lConsignmentID
-         sSQL += " AND IsExceptionCleared = " & DBConnector.YesNoType.yntNo
+         sSQL += " AND IsExceptionCleared = " & DBConnector.YesNoType.No
 
          Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
          Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-            Case DBConnector.TrueFalseErrorType.tfFalse
+            Case DBConnector.TrueFalseErrorType.False
                Return True
 
-            Case DBConnector.TrueFalseErrorType.tfTrue
+            Case DBConnector.TrueFalseErrorType.True
                Return False
 
-            Case DBConnector.TrueFalseErrorType.tfError
+            Case DBConnector.TrueFalseErrorType.Error
                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
          End Select
       Catch ex As Exception
@@ -407,23 +407,23 @@ Public Class clsCNImportExceptions
          Dim dtsData As DataSet
          ' The exception type ID comes from the parameter table. Val turns a missing or
          ' non-numeric value into 0, and the query then matches type ID 0.
-         Dim lExceptionTypeID As Long = Val(clsParamVar.GetValue(typConnection, "CONSIGNMENT_IMPORT_EXCEPTION_TYPE", ManageParameters.ReturnTypes.lngVALUE, "RECEIVER_STATE_AND_POSTCODE_EXCEPTION", ManageParameters.ReturnTypes.enVal, False, False))
+         Dim lExceptionTypeID As Long = Val(clsParamVar.GetValue(typConnection, "CONSIGNMENT_IMPORT_EXCEPTION_TYPE", ManageParameters.ReturnTypes.Code, "RECEIVER_STATE_AND_POSTCODE_EXCEPTION", ManageParameters.ReturnTypes.ID, False, False))
 
          sSQL = "SELECT TOP 1 ID FROM TMS_CNImportExceptions "
          sSQL += " WHERE ConsignmentID = " & lConsignmentID
          sSQL += " AND ConsignmentImportExceptionTypeID = " & lExceptionTypeID
-         sSQL += " AND IsExceptionCleared = " & DBConnector.YesNoType.yntNo
+         sSQL += " AND IsExceptionCleared = " & DBConnector.YesNoType.No
 
          dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
          Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-            Case DBConnector.TrueFalseErrorType.tfFalse
+            Case DBConnector.TrueFalseErrorType.False
                Return True
 
-            Case DBConnector.TrueFalseErrorType.tfTrue
+            Case DBConnector.TrueFalseErrorType.True
                Return False
 
-            Case DBConnector.TrueFalseErrorType.tfError
+            Case DBConnector.TrueFalseErrorType.Error
                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
          End Select
       Catch ex As Exception

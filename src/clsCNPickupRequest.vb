@@ -153,10 +153,10 @@ Public Class clsCNPickupRequest
     Public Sub PopulateSenderArea(ByVal typConsignment As cls_TMS_Consignment)
         Try
             Dim sSQL As String = ""
-            sSQL = GetSQL_PickupDeliveryArea(" WHERE ID = " & typConsignment.SenderAreaID, _typConnection)
+            sSQL = clsPickupDeliveryArea.GetSQL_PickupDeliveryArea(" WHERE ID = " & typConsignment.SenderAreaID, _typConnection)
 
             Dim typArea As cls_PickupDeliveryArea
-            typArea = Populate_PickupDeliveryArea(_typConnection.dbcConnector.GetDataSet(sSQL), _typConnection, 0)
+            typArea = clsPickupDeliveryArea.Populate_PickupDeliveryArea(_typConnection.dbcConnector.GetDataSet(sSQL), _typConnection, 0)
 
             typConsignment._SenderAreaCode = typArea.Code
             typConsignment._SenderAreaDescription = typArea.Description
@@ -183,7 +183,7 @@ Public Class clsCNPickupRequest
 
             ' Get the Receiver details and populate them. 
             Dim typSenderReceiver As cls_SenderReceiver
-            typSenderReceiver = GetSenderReceiver(lReceiverID, _typConnection)
+            typSenderReceiver = clsSenderReceiver.GetSenderReceiver(lReceiverID, _typConnection)
             typConsignment.ReceiverID = typSenderReceiver.ID
             typConsignment.ReceiverName = typSenderReceiver.Name
             typConsignment.ReceiverContactName = typSenderReceiver.ContactPerson
@@ -203,7 +203,7 @@ Public Class clsCNPickupRequest
                 cmbRecvTelephone.Items.Clear()
                 If Not IsNothing(typSenderReceiver.Telephone) Then
                     For i As Integer = 0 To UBound(typSenderReceiver.Telephone)
-                        If GetClass(_typConnection, "TELEPHONE_TYPE", typSenderReceiver.Telephone(i).TelephoneTypeID, False).FlagField1 = 0 Then ' Check if it's a private number
+                        If clsParamVar.GetClass(_typConnection, "TELEPHONE_TYPE", typSenderReceiver.Telephone(i).TelephoneTypeID, False).FlagField1 = 0 Then ' Check if it's a private number
                             cmbRecvTelephone.Items.Add(typSenderReceiver.Telephone(i).TelephoneNo)
                             ' Only a number that passed the filter can become the default. If
                             ' several are marked default, the last one wins. If none is,
@@ -226,10 +226,10 @@ Public Class clsCNPickupRequest
     Public Sub PopulateReceiverArea(ByVal typConsignment As cls_TMS_Consignment)
         Try
             Dim sSQL As String = ""
-            sSQL = GetSQL_PickupDeliveryArea(" WHERE ID = " & typConsignment.ReceiverAreaID, _typConnection)
+            sSQL = clsPickupDeliveryArea.GetSQL_PickupDeliveryArea(" WHERE ID = " & typConsignment.ReceiverAreaID, _typConnection)
 
             Dim typArea As cls_PickupDeliveryArea
-            typArea = Populate_PickupDeliveryArea(_typConnection.dbcConnector.GetDataSet(sSQL), _typConnection, 0)
+            typArea = clsPickupDeliveryArea.Populate_PickupDeliveryArea(_typConnection.dbcConnector.GetDataSet(sSQL), _typConnection, 0)
 
             typConsignment._ReceiverAreaCode = typArea.Code
             typConsignment._ReceiverAreaDescription = typArea.Description
@@ -255,12 +255,12 @@ Public Class clsCNPickupRequest
             Dim typDebtor As cls_Debtor
 
             Dim sSQL As String = ""
-            sSQL = GetSQL_Debtor(" WHERE ID = " & typConsignment.DebtorID, _typConnection, False)
-            typDebtor = Populate_Debtor(_typConnection.dbcConnector.GetDataSet(sSQL), _typConnection, 0, False)
+            sSQL = clsDebtor.GetSQL_Debtor(" WHERE ID = " & typConsignment.DebtorID, _typConnection, False)
+            typDebtor = clsDebtor.Populate_Debtor(_typConnection.dbcConnector.GetDataSet(sSQL), _typConnection, 0, False)
             typConsignment.Customer = typDebtor
             With typConsignment.Customer
-                GetAddress(_typConnection, .PostalAddressID, .PostalAddress)
-                GetAddress(_typConnection, .OperationalAddressID, .OperationalAddress)
+                clsAddress.GetAddress(_typConnection, .PostalAddressID, .PostalAddress)
+                clsAddress.GetAddress(_typConnection, .OperationalAddressID, .OperationalAddress)
             End With
 
         Catch ex As Exception
@@ -280,7 +280,7 @@ Public Class clsCNPickupRequest
             ' whose Code appears anywhere in Job_Reference wins. For example, Job_Reference
             ' "ABC-77" and a mapping with Code "ABC" and NumField2 5 give mode 5 instead of
             ' lTransportModeID.
-            Dim Paramtemp As ManageParameters.cls_Param = GetParamList_Condition(_typConnection, "JOB_REFERENCE_MAPPING", " NumField1 = " & typConsignment.DebtorID).Where(Function(x) sjobref.Contains(x.Code)).FirstOrDefault
+            Dim Paramtemp As ManageParameters.cls_Param = clsParamVar.GetParamList_Condition(_typConnection, "JOB_REFERENCE_MAPPING", " NumField1 = " & typConsignment.DebtorID).Where(Function(x) sjobref.Contains(x.Code)).FirstOrDefault
             If Paramtemp Is Nothing Then
                 PopulateTransportMode(typConsignment, lTransportModeID)
             Else
@@ -303,7 +303,7 @@ Public Class clsCNPickupRequest
                 ' A mode ID of zero or below clears the derived fields. This stops code, extra
                 ' charge and pricing flag from a previous mode from staying on the consignment.
                 If .TransportModeID > 0 Then
-                    Dim paramVar As ManageParameters.cls_Param = GetClass(_typConnection, "TRANSPORT_MODE", .TransportModeID, False)
+                    Dim paramVar As ManageParameters.cls_Param = clsParamVar.GetClass(_typConnection, "TRANSPORT_MODE", .TransportModeID, False)
                     ' Lines are ignored for pricing only when FlagField1 is exactly 1.
                     ._TransportMode_IgnoreLinesForPricing = (paramVar.FlagField1 = 1)
                     ._TransportModeCode = paramVar.Code
@@ -443,7 +443,7 @@ Public Class clsCNPickupRequest
                     ' the same transaction as the insert and the lines. So it is only written once
                     ' the header and its lines have saved. Until then the row holds whatever
                     ' Consignment_Number the object carried.
-                    sSQL = sSQL & " SET @ConsignmentNo = (" & GenerateNumber(_typConnection, "CN_PICKUP_REQUEST", "", "", True, "", 0, False) & ")" & vbCrLf
+                    sSQL = sSQL & " SET @ConsignmentNo = (" & clsCommonFunctions.GenerateNumber(_typConnection, "CN_PICKUP_REQUEST", "", "", True, "", 0, False) & ")" & vbCrLf
 
                     sSQL = sSQL & " UPDATE TMS_CNPickupRequest "
                     sSQL = sSQL & "   SET Consignment_Number = @ConsignmentNo "
@@ -971,8 +971,8 @@ Public Class clsCNPickupRequest
             Dim dtsData As DataSet = _typConnection.dbcConnector.GetDataSet(sSQL)
             typTMS_CNPickupRequest = Populate_TMS_CNPickupRequest(dtsData, 0)
             If bHeaderOnly = False Then
-                GetAddress(_typConnection, typTMS_CNPickupRequest.SenderAddressID, typTMS_CNPickupRequest.SenderAddress)
-                GetAddress(_typConnection, typTMS_CNPickupRequest.ReceiverAddressID, typTMS_CNPickupRequest.ReceiverAddress)
+                clsAddress.GetAddress(_typConnection, typTMS_CNPickupRequest.SenderAddressID, typTMS_CNPickupRequest.SenderAddress)
+                clsAddress.GetAddress(_typConnection, typTMS_CNPickupRequest.ReceiverAddressID, typTMS_CNPickupRequest.ReceiverAddress)
                 PopulateSenderArea(typTMS_CNPickupRequest)
                 PopulateReceiverArea(typTMS_CNPickupRequest)
                 PopulateDebtor(typTMS_CNPickupRequest)
@@ -990,7 +990,7 @@ Public Class clsCNPickupRequest
 
                 ' Costs are loaded by the request ID. For an empty result this is the unfilled
                 ' object's ID.
-                typTMS_CNPickupRequest.ConsignmentCosts = GetTMS_ConsignmentCost(typTMS_CNPickupRequest.ID, False, _typConnection)
+                typTMS_CNPickupRequest.ConsignmentCosts = clsConsignmentCost.GetTMS_ConsignmentCost(typTMS_CNPickupRequest.ID, False, _typConnection)
             End If
 
         Catch ex As Exception
@@ -1008,7 +1008,7 @@ Public Class clsCNPickupRequest
     Public Function UpdatePickupRequestStatus(ByVal lConsignmentID As Long, ByVal eOperStatus As ePickupRequestStatus, Optional ByVal bWithinTxn As Boolean = False) As Boolean
         Try
             Dim sSQL As String = ""
-            Dim lStatusID As Long = GetID(_typConnection, "CN_PICKUP_REQ_STATUS", eOperStatus, ManageParameters.ReturnTypes.SystemID, False)
+            Dim lStatusID As Long = clsParamVar.GetID(_typConnection, "CN_PICKUP_REQ_STATUS", eOperStatus, ManageParameters.ReturnTypes.NumField1, False)
             sSQL = "UPDATE TMS_CNPickupRequest SET PhysicalStatusID = " & lStatusID
             sSQL = sSQL & " WHERE ID = " & lConsignmentID
             If Not bWithinTxn Then

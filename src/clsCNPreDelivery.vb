@@ -34,9 +34,9 @@ Public Class clsCNPreDelivery
         Try
             ' Reads only row iRow, which is the first row by default. Further rows are ignored.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ReturnedNoData
+                Case TrueFalseErrorType.True
                     'Do Nothing
-                Case TrueFalseErrorType.ReturnedDataSuccessfully
+                Case TrueFalseErrorType.False
                     ''//Get the selected row
                     With dtsDataset.Tables(0).Rows(iRow)
                         typTMS_CNPreDelivery.ID = .Item("ID")
@@ -55,7 +55,7 @@ Public Class clsCNPreDelivery
                         End If
                         typTMS_CNPreDelivery.SenderReceiverID = .Item("SenderReceiverID")
                     End With
-                Case TrueFalseErrorType.Error_SeeErrException
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -348,11 +348,11 @@ Public Class clsCNPreDelivery
             sSQL &= "AND ID IN (" & sConsignmentIDs & ")"
             Dim dtsConsignmentsConfirmed As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsConsignmentsConfirmed)
-                Case TrueFalseErrorType.ReturnedNoData
+                Case TrueFalseErrorType.True
                     'Pass
-                Case TrueFalseErrorType.Error_SeeErrException
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, Global.Microsoft.VisualBasic.MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.ReturnedDataSuccessfully
+                Case TrueFalseErrorType.False
                     For Each row As DataRow In dtsConsignmentsConfirmed.Tables(0).Rows
                         ' The list is capped for the message. With 12 confirmed rows it holds the
                         ' first 10 numbers plus "...", which is 11 entries. Any entries the caller

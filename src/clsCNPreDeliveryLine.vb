@@ -12,7 +12,7 @@ Public Class clsCNPreDeliveryLine
         Try
             ' Check for errors
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.FalseType
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' Only row iRow is read. An index past the last row throws before any field is
                     ' set, so the Catch reports it and the unfilled object is returned.
@@ -27,7 +27,7 @@ Public Class clsCNPreDeliveryLine
                         Populate_TMS_CNPreDeliveryLine.Notes = .Item("Notes").ToString
                     End With
 
-                Case DBConnector.TrueFalseErrorType.Error_Type
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name,
                                                  typConnection.dbcConnector.GetErrorException,
                                                  MsgBoxStyle.Critical)

@@ -6,9 +6,9 @@ Public Class clsCNReattempts
 
         Try
             tfeError = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If tfeError = DBConnector.TrueFalseErrorType.NoResult Then
+            If tfeError = DBConnector.TrueFalseErrorType.True Then
                 'Bad ID Generates No Results...
-            ElseIf tfeError = DBConnector.TrueFalseErrorType.Success Then
+            ElseIf tfeError = DBConnector.TrueFalseErrorType.False Then
                 ' iRow must be in range. On NoResult, an error outcome or an exception, the new
                 ' object is still returned, unfilled or partly filled.
                 dtrRow = dtsDataset.Tables(0).Rows(iRow)

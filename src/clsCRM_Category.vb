@@ -18,19 +18,19 @@ Public Class clsCRM_Category
     ''' Fills the object from row lRow of the first table, 0 by default. On an empty dataset or
     ''' an error it returns the new object unfilled, and on an error it also reports it.
     ''' </summary>
-    Public Shared Function Populate_CRM_Category(ByVal dtsDataset As DataSet, ByVal typConnection As ICS_Enums.clsConnectionVars, Optional ByVal lRow As Long = 0) As cls_CRM_Category
+    Public Shared Function Populate_CRM_Category(ByVal dtsDataset As DataSet, ByVal typConnection As clsConnectionVars, Optional ByVal lRow As Long = 0) As cls_CRM_Category
         Dim typCRM_Category As New cls_CRM_Category
 
         Try
             'Check that the row exists in the dataset
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Exit Try
-                Case TrueFalseErrorType.IsEmpty
+                Case TrueFalseErrorType.True
                     'no rows, exit silently
                     Exit Try
-                Case TrueFalseErrorType.Success
+                Case TrueFalseErrorType.False
                     'Populate the object details
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         typCRM_Category.ID = CLng(.Item("ID"))
@@ -60,7 +60,7 @@ Public Class clsCRM_Category
     ''' existing link before inserting the current list. If the batch or the commit fails, the
     ''' rollback keeps the old links.
     ''' </summary>
-    Public Shared Function UpdateCRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As ICS_Enums.clsConnectionVars) As Boolean
+    Public Shared Function UpdateCRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As clsConnectionVars) As Boolean
         Dim bTransaction As Boolean = False
         Try
             'init vars
@@ -115,7 +115,7 @@ Public Class clsCRM_Category
     ''' Inserts the master row first and on its own, because the child rows need the identity
     ''' value it generates before their SQL can be built.
     ''' </summary>
-    Public Shared Function InsertCRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As ICS_Enums.clsConnectionVars) As Boolean
+    Public Shared Function InsertCRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As clsConnectionVars) As Boolean
         Dim bTransaction As Boolean = False
         Try
             'init vars
@@ -169,7 +169,7 @@ Public Class clsCRM_Category
     ''' Returns an empty string when Code or Description is empty, after reporting which field
     ''' was missing.
     ''' </summary>
-    Public Shared Function GetSQL_Insert_CRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As ICS_Enums.clsConnectionVars) As String
+    Public Shared Function GetSQL_Insert_CRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL_Insert As String = ""
         Try
             With typCRM_Category
@@ -218,7 +218,7 @@ Public Class clsCRM_Category
     ''' Uses the same validation and column list as the insert; the row to change is chosen by
     ''' ID alone.
     ''' </summary>
-    Public Shared Function GetSQL_Update_CRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As ICS_Enums.clsConnectionVars) As String
+    Public Shared Function GetSQL_Update_CRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL_Update As String = ""
         Try
             With typCRM_Category
@@ -253,7 +253,7 @@ Public Class clsCRM_Category
 #End Region
 
 #Region " SQL - DELETE "
-    Public Shared Function GetSQL_Delete_CRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As ICS_Enums.clsConnectionVars) As String
+    Public Shared Function GetSQL_Delete_CRM_Category(ByVal typCRM_Category As cls_CRM_Category, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL_Delete As String = ""
         Try
             sSQL_Delete = " DELETE [CRM_Category] "
@@ -333,13 +333,13 @@ Public Class clsCRM_Category
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsCRM_Category)
                 ' A query error also returns False after reporting it, which reads the same as
                 ' "code not in use".
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Exit Try
                 ' No matching rows means the code is free, so False is returned.
-                Case TrueFalseErrorType.IsEmpty
+                Case TrueFalseErrorType.True
                     Exit Try
-                Case TrueFalseErrorType.Success
+                Case TrueFalseErrorType.False
                     bResult = True
             End Select
         Catch ex As Exception
@@ -429,12 +429,12 @@ Public Class clsCRM_Category
             dsList = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dsList)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.IsEmpty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     ' A search that matches more than one visible category is treated as no
                     ' match, so duplicate descriptions never pick one row at random and the
                     ' caller's values stay as they were.

@@ -26,7 +26,7 @@ Public Class clsCRM_Category_FunctionGroup
 		Try
 			' Check if the dataset is empty
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.Err
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
 				' An empty result leaves every field at its default, so the caller cannot tell

@@ -12,7 +12,7 @@ Public Class clsCRM_Notes
     Public Shared Property StatusID_Open(ByVal typConnection As clsConnectionVars) As Long
         Get
             If _lStatusID_Open < 1 Then
-                _lStatusID_Open = clsParamVar.GetID(typConnection, "CRM_STATUS", 0, ManageParameters.ReturnTypes.All, False)
+                _lStatusID_Open = clsParamVar.GetID(typConnection, "CRM_STATUS", 0, ManageParameters.ReturnTypes.NumField1, False)
             End If
             Return _lStatusID_Open
         End Get
@@ -25,7 +25,7 @@ Public Class clsCRM_Notes
     Public Shared Property StatusID_Closed(ByVal typConnection As clsConnectionVars) As Long
         Get
             If _lStatusID_Closed < 1 Then
-                _lStatusID_Closed = clsParamVar.GetID(typConnection, "CRM_STATUS", 1, ManageParameters.ReturnTypes.All, False)
+                _lStatusID_Closed = clsParamVar.GetID(typConnection, "CRM_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
             End If
             Return _lStatusID_Closed
         End Get
@@ -45,7 +45,7 @@ Public Class clsCRM_Notes
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Result_False
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow selects the row, and only that one row is read.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         typCRM_Notes.ID = CLng(.Item("ID"))
@@ -95,7 +95,7 @@ Public Class clsCRM_Notes
                         End If
                     End With
 
-                Case DBConnector.TrueFalseErrorType.Error_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             End Select
@@ -124,18 +124,18 @@ Public Class clsCRM_Notes
 
             ' This check runs before the transaction starts, so an error here leaves nothing to
             ' roll back.
-            If typCRM_Notes.StatusID = StatusID_Closed(typConnection) AndAlso typCRM_Notes.RecurrenceFlag = DBConnector.YesNoType.Result_Yes Then
+            If typCRM_Notes.StatusID = StatusID_Closed(typConnection) AndAlso typCRM_Notes.RecurrenceFlag = DBConnector.YesNoType.Yes Then
 
                 'chech whether notes already exists for the recurrence task
                 Select Case DoesNewTaskExist(typCRM_Notes.ID, typConnection)
-                    Case DBConnector.TrueFalseErrorType.Result_False
+                    Case DBConnector.TrueFalseErrorType.False
                         bCreateNewNote = True
 
-                    Case DBConnector.TrueFalseErrorType.Result_True
+                    Case DBConnector.TrueFalseErrorType.True
                         'do nothing
 
 
-                    Case DBConnector.TrueFalseErrorType.Error_Occurred
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.MLMsg_Handler("frmCRMNotes_4", MsgBoxStyle.Critical)
                         Exit Try
                 End Select
@@ -212,7 +212,7 @@ Public Class clsCRM_Notes
             End If
             ' The successor is created open, so the nested InsertCRM_Notes call does not recurse
             ' any further.
-            If bExecuteSuccessful AndAlso typCRM_Notes.StatusID = StatusID_Closed(typConnection) AndAlso typCRM_Notes.RecurrenceFlag = DBConnector.YesNoType.Result_Yes Then
+            If bExecuteSuccessful AndAlso typCRM_Notes.StatusID = StatusID_Closed(typConnection) AndAlso typCRM_Notes.RecurrenceFlag = DBConnector.YesNoType.Yes Then
                 typNewNote = GetNewTask(typCRM_Notes, typConnection)
                 If typNewNote.StatusID = StatusID_Open(typConnection) Then
                     ' Passing True makes the successor part of this transaction, so a failed
@@ -540,7 +540,7 @@ Public Class clsCRM_Notes
                     ' typCRM_Notes. Every value is HTML-encoded before it enters the template.
                     sPage = sPage.Replace("%TxnNo%", System.Web.HttpUtility.HtmlEncode(.Rows(0).Item("TxnNo").ToString))
                     sPage = sPage.Replace("%TxnDate%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatDate(CDate(.Rows(0).Item("TxnDate")), "DATE_AndTime")))
-                    sPage = sPage.Replace("%IsProspect%", System.Web.HttpUtility.HtmlEncode(IIf(.Rows(0).Item("IsProspect") = DBConnector.YesNoType.Result_Yes, "Yes", "No")))
+                    sPage = sPage.Replace("%IsProspect%", System.Web.HttpUtility.HtmlEncode(IIf(.Rows(0).Item("IsProspect") = DBConnector.YesNoType.Yes, "Yes", "No")))
 
                     'Document Reference Data
                     sPage = sPage.Replace("%Reference%", System.Web.HttpUtility.HtmlEncode(.Rows(0).Item("Reference").ToString))
@@ -595,13 +595,13 @@ Public Class clsCRM_Notes
             typDataSet = typConnection.dbcConnector.GetDataSet(sSql)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typDataSet)
-                Case DBConnector.TrueFalseErrorType.Result_True
+                Case DBConnector.TrueFalseErrorType.True
                     'Everything is fine; Document Reference does not exist.
 
-                Case DBConnector.TrueFalseErrorType.Error_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.Result_False
+                Case DBConnector.TrueFalseErrorType.False
                     bReturn = True
             End Select
 
@@ -617,7 +617,7 @@ Public Class clsCRM_Notes
     ''' never spawns a successor.
     ''' </summary>
     Private Shared Function DoesNewTaskExist(ByVal lPreviousTaskID As Long, ByVal typConnection As clsConnectionVars) As DBConnector.TrueFalseErrorType
-        Dim tReturn As DBConnector.TrueFalseErrorType = DBConnector.TrueFalseErrorType.Result_True
+        Dim tReturn As DBConnector.TrueFalseErrorType = DBConnector.TrueFalseErrorType.True
         Try
             If lPreviousTaskID < 1 Then
                 Exit Try
@@ -631,17 +631,17 @@ Public Class clsCRM_Notes
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typDataSet)
                 ' An empty result means no task has this one as its predecessor yet.
-                Case DBConnector.TrueFalseErrorType.Result_True
+                Case DBConnector.TrueFalseErrorType.True
                     'No task has been created from this one yet.
-                    tReturn = DBConnector.TrueFalseErrorType.Result_False
+                    tReturn = DBConnector.TrueFalseErrorType.False
 
-                Case DBConnector.TrueFalseErrorType.Error_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                    tReturn = DBConnector.TrueFalseErrorType.Error_Occurred
+                    tReturn = DBConnector.TrueFalseErrorType.Error
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
-            tReturn = DBConnector.TrueFalseErrorType.Error_Occurred
+            tReturn = DBConnector.TrueFalseErrorType.Error
         End Try
         Return tReturn
     End Function
@@ -668,10 +668,10 @@ Public Class clsCRM_Notes
 
                 ' Without an interval ID the dates are not recalculated, so the new task keeps the
                 ' old NextDueDate as both its start and its next due date.
-                If typNotes.RecurrenceFlag = DBConnector.YesNoType.Result_Yes AndAlso
+                If typNotes.RecurrenceFlag = DBConnector.YesNoType.Yes AndAlso
                typNotes.RecurrenceIntervalID > 0 Then
 
-                    Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", typNotes.RecurrenceIntervalID, ManageParameters.ReturnTypes.All, False)
+                    Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", typNotes.RecurrenceIntervalID, ManageParameters.ReturnTypes.NumField1, False)
 
                         Case ManageParameters.eParamToReturn.Day
                             'Next Due Date Calculation

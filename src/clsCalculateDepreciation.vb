@@ -132,7 +132,7 @@ Public Class clsCalculateDepreciation
                         typDepreciation.GLPeriodID = typPeriod.ID
                         typDepreciation.BookDepr = typDeprValues.BookDeprCalc
                         typDepreciation.TaxDepr = typDeprValues.TaxDeprCalc
-                        typDepreciation.IsDistributed = YesNoType.No
+                        typDepreciation.IsDistributed = DBConnector.YesNoType.No
                         typDepreciation.UserID = typConnection.chlHandler.UserID
                         ' The asset's LastUpdated carries the same timestamp as the record's
                         ' TranDate.
@@ -176,8 +176,8 @@ Public Class clsCalculateDepreciation
                 _typAMSDefaults = New clsDefaultValueVar(typConnection, "ASSET_DEPR")
                 ' A flag is on only when the stored value equals the Yes value; Val turns text
                 ' without a leading number into 0.
-                _bAltStraightLineMethod = Val(_typAMSDefaults.GetValue("ALT_DEPR_METHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.VariableValue)
-                _bProcessByMonth = Val(_typAMSDefaults.GetValue("DEPR_BY_MONTH", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.VariableValue)
+                _bAltStraightLineMethod = Val(_typAMSDefaults.GetValue("ALT_DEPR_METHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID)
+                _bProcessByMonth = Val(_typAMSDefaults.GetValue("DEPR_BY_MONTH", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID)
                 ' A missing or non-numeric setting gives 0, which makes the write-off cap a
                 ' plain cap at the remaining base.
                 _dWriteOffAmount = Val(_typAMSDefaults.GetValue("DEPR_WRITEOFF", clsDefaultValueVar.EnumReturnValue.DefaultValue))

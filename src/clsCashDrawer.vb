@@ -23,7 +23,7 @@ Public Class clsCashDrawer
     ''' Both ports are Shared, so every instance uses the same port objects and the last loaded
     ''' settings win.
     ''' </summary>
-    Private Shared m_CommPort As New Rs232
+    Private Shared m_CommPort As New Winsock.Rs232
     Private Shared _CommMgr As clsCommManager
 
     Private _typConnection As clsConnectionVars

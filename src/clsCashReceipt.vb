@@ -25,41 +25,41 @@ Public Class clsCashReceipt
     Private Shared Sub SetParamIDs(ByVal typConnection As clsConnectionVars)
         Try
             _lDebtorTxnTypeID = CType(typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE",
-                                      ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT,
-                                      eDebtorJournalType.Cash,
-                                      ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long)
+                                      ManageParameters.SearchParam_Types.NumField1,
+                                      eDebtorTransactionRecordType.Receipt,
+                                      ManageParameters.SearchParam_SortByTypes.ID), Long)
             _lDebtorTxnSettleTypeID = CType(typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE",
-                                          ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT,
-                                          eDebtorJournalType.SettlementDiscount,
-                                          ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long)
+                                          ManageParameters.SearchParam_Types.NumField1,
+                                          eDebtorTransactionRecordType.Settlement_Discount,
+                                          ManageParameters.SearchParam_SortByTypes.ID), Long)
             _lDebtorTxnWithholdingTaxTypeID = CType(typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE",
-                                          ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT,
-                                          eDebtorJournalType.WithholdingTax,
-                                          ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long)
+                                          ManageParameters.SearchParam_Types.NumField1,
+                                          eDebtorTransactionRecordType.WithholdingTax,
+                                          ManageParameters.SearchParam_SortByTypes.ID), Long)
             _lDebtorTxnAdjustmentTypeID = CType(typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE",
-                                                ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT,
-                                                eDebtorJournalType.Adjustments,
-                                                ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long)
+                                                ManageParameters.SearchParam_Types.NumField1,
+                                                eDebtorTransactionRecordType.Adjustment,
+                                                ManageParameters.SearchParam_SortByTypes.ID), Long)
 
             _lDocTypeID_DebtorReceipt = CType(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                                ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT,
-                                                eDocumentRefType.DebtorReceipt,
-                                                ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long)
+                                                ManageParameters.SearchParam_Types.NumField1,
+                                                eDocumentReferenceType.Debtor_Receipt,
+                                                ManageParameters.SearchParam_SortByTypes.ID), Long)
 
             _lDocTypeID_UnallocatedCash = CType(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                                ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT,
-                                                eDocumentRefType.DebtorUnallocatedCash,
-                                                ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long)
+                                                ManageParameters.SearchParam_Types.NumField1,
+                                                eDocumentReferenceType.UnAllocatedCash,
+                                                ManageParameters.SearchParam_SortByTypes.ID), Long)
 
             _lDocTypeID_UnallocatedDiscount = CType(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                                ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT,
-                                                eDocumentRefType.DebtorUnAllocatedDiscount,
-                                                ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long)
+                                                ManageParameters.SearchParam_Types.NumField1,
+                                                eDocumentReferenceType.UnAllocatedDiscount,
+                                                ManageParameters.SearchParam_SortByTypes.ID), Long)
 
             _lDocTypeID_UnallocatedAdjustment = CType(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                                ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT,
-                                                eDocumentRefType.DebtorUnAllocatedAdjustment,
-                                                ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long)
+                                                ManageParameters.SearchParam_Types.NumField1,
+                                                eDocumentReferenceType.DebtorUnallocatedAdjustment,
+                                                ManageParameters.SearchParam_SortByTypes.ID), Long)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -1029,7 +1029,7 @@ Public Class clsCashReceipt
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A query error is reported and returns True, so the caller treats the
                     ' document as already taken.
@@ -1065,7 +1065,7 @@ Public Class clsCashReceipt
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A query error is reported and returns True, which the caller reads as fully
                     ' paid.
@@ -1280,7 +1280,7 @@ Public Class clsCashReceipt
         Dim strSQL As String = ""
         Try
             Call clsCashReceiptStatusVar.LoadData(typConnection)
-            Dim lStatusID As Long = CLng(Val(clsCashReceiptStatusVar.GetValue(eStatus, typConnection, ManageParameters.ReturnTypes.VALUE_ID)))
+            Dim lStatusID As Long = CLng(Val(clsCashReceiptStatusVar.GetValue(eStatus, typConnection, ManageParameters.ReturnTypes.ID)))
             strSQL = "  UPDATE [FMS_CashReceiptsHeader] SET [StatusID] = " & lStatusID
 
             strSQL &= " WHERE [ID] = " & lCashReceiptsHeaderID
@@ -1314,7 +1314,7 @@ Public Class clsCashReceipt
             Dim dsCashReceiptsHeader As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCashReceiptsHeader)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, _
                                     typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
@@ -1395,7 +1395,7 @@ Public Class clsCashReceipt
             ' A closed period is refused only when DEBTOR_DISALLOW_TRANSACTION_TO_CLOSED_PERIODS
             ' equals the Yes ID. AndAlso means IsClosePeriod is not consulted when the setting is
             ' off.
-            If Val(objDefaults.GetValue("DEBTOR_DISALLOW_TRANSACTION_TO_CLOSED_PERIODS", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.VALUE_ID) _
+            If Val(objDefaults.GetValue("DEBTOR_DISALLOW_TRANSACTION_TO_CLOSED_PERIODS", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) _
                  AndAlso clsGL_ValidatePeriod.IsClosePeriod(typCRH_Original.ReceiptDate, _
                                                                 eGLPeriodStatusField.DebtorsReceiptsStatus, _
                                                                 "cash receipt", typConnection, _
@@ -1409,7 +1409,7 @@ Public Class clsCashReceipt
                 .BankAccountID = typCRH_Original.BankAccountID
                 ' The reversal is created with status Correcting, and the original is set to
                 ' Corrected further down.
-                .StatusID = CLng(Val(clsCashReceiptStatusVar.GetValue(e_CashReceiptStatus.Correcting, typConnection, ManageParameters.ReturnTypes.VALUE_ID)))
+                .StatusID = CLng(Val(clsCashReceiptStatusVar.GetValue(e_CashReceiptStatus.Correcting, typConnection, ManageParameters.ReturnTypes.ID)))
                 .ParentFlag = typCRH_Original.ParentFlag
                 .CustomerID = typCRH_Original.CustomerID
                 .ID = 0
@@ -1656,7 +1656,7 @@ Public Class clsCashReceipt
             dtsTemp = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.False
@@ -1673,8 +1673,8 @@ Public Class clsCashReceipt
             End Select
             'check if consignment is locked
             If clsRecordLock.CheckLock(CType(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", _
-                                   ManageParameters.SearchParam_Types.SEARCH_PARAM_TEXT, eRecordLockType.Consignment, _
-                                   ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORT_BY_TEXTFIELD1), Long), _
+                                   ManageParameters.SearchParam_Types.NumField1, eRecordLockType.Consignment, _
+                                   ManageParameters.SearchParam_SortByTypes.ID), Long), _
                                    ConsignmentID, False, typConnection, strLockUserName, "", 0) Then
                 typConnection.chlHandler.MLMsg_Handler("clsCashReceipt_2", MsgBoxStyle.Exclamation, New String() {ConsignmentNo, strLockUserName})
                 Return "-1" 'record is locked
@@ -1931,7 +1931,7 @@ Public Class clsCashReceipt
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.False
@@ -1959,7 +1959,7 @@ Public Class clsCashReceipt
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.False

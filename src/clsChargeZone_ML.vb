@@ -105,7 +105,7 @@ Public Class clsChargeZone_ML
         Try
             Dim sQuery As String = ""
             ' An error in the existence check yields False, so this falls through to an insert.
-            If (IsExist_ChargeZone_ML(typChargeZone.ID, typConnection.chlHandler.Language.CurrentLanguageID, typConnection)) Then
+            If (IsExist_ChargeZone_ML(typChargeZone.ID, CInt(typConnection.chlHandler.Language.CurrentLanguageID), typConnection)) Then
                 sQuery = GetSQL_Update_ChargeZone_ML(typChargeZone, typConnection)
             Else
                 sQuery = GetSQL_Insert_ChargeZone_ML(typChargeZone, typConnection)
@@ -130,14 +130,14 @@ Public Class clsChargeZone_ML
             sSQL = GetSQL_ChargeZone_ML(" WHERE [ChargeZoneID] = " & lChargeZoneID & " AND [LanguageID] = " & iLanguageID, typConnection)
             Dim dst As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dst)
-                Case WhereIsEmpty.WIE_ERR
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name,
                                              typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return (False)
-                ' Only WIE_TRUE yields True. WIE_ERR is reported and then ends like WIE_FALSE.
-                Case WhereIsEmpty.WIE_TRUE
+                ' Only False (rows found) yields True. Error is reported and then ends like True (empty).
+                Case TrueFalseErrorType.False
                     Return (True)
-                Case WhereIsEmpty.WIE_FALSE
+                Case TrueFalseErrorType.True
                     Return (False)
             End Select
         Catch ex As Exception

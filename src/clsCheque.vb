@@ -53,11 +53,11 @@ Public Class clsCheque
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dtsDataset)
-                    Case TrueFalseErrorType.Error_Condition
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
-                    Case TrueFalseErrorType.True_Condition
+                    Case TrueFalseErrorType.True
                         'do nothing as no Cheque with matching condition has been found
-                    Case TrueFalseErrorType.False_Condition
+                    Case TrueFalseErrorType.False
                         typCheque = clsCheque.Populate_Cheque(dtsDataset, typConnection)
                 End Select
             End With
@@ -151,11 +151,11 @@ Public Class clsCheque
             Dim dtrRow As DataRow
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dtsDataset)
-                    Case TrueFalseErrorType.Error_Condition
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
-                    Case TrueFalseErrorType.True_Condition
+                    Case TrueFalseErrorType.True
                         'do nothing
-                    Case TrueFalseErrorType.False_Condition
+                    Case TrueFalseErrorType.False
 
                         dtrRow = dtsDataset.Tables(0).Rows(lRow)
                         typCheque.ID = dtrRow.Item("ID")
@@ -411,7 +411,7 @@ Public Class clsCheque
             sSQL = sSQL & ", [ChequeNo] "
             sSQL = sSQL & " FROM [FMS_ChequeRegister] as [Chq]" ' Note : Alias for Use in Parent File Multi-Currency Form
             'Append the where clause
-            If eSearch = AdvancedTextBox.eSearchField.KeyField Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE [Chq].[ID] = " & lID
             Else
                 sSQL = sSQL & " WHERE "
@@ -438,13 +438,13 @@ Public Class clsCheque
             dtsDataset = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Condition 'an error occurred so the dataset's empty
+                Case TrueFalseErrorType.Error 'an error occurred so the dataset's empty
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.True_Condition 'the dataset's empty
+                Case TrueFalseErrorType.True 'the dataset's empty
                     Return False
 
-                Case TrueFalseErrorType.False_Condition     'one row has been returned
+                Case TrueFalseErrorType.False     'one row has been returned
 
                     ' If more than one row matches, the match is rejected as ambiguous, so the
                     ' text box does not pick a cheque at random.

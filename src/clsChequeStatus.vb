@@ -22,25 +22,25 @@ Public Class clsChequeStatus
         Sub New(ByVal eStatus As eChequeStatus, ByVal typConnection As clsConnectionVars)
             Select Case eStatus
                 Case eChequeStatus.Reserved
-                    ID = CLng(typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-                     "2", ManageParameters.SearchParam_SortByTypes.bytParamValue))
-                    Description = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-                     "2", ManageParameters.SearchParam_SortByTypes.bytParamDescription)
+                    ID = CLng(typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.NumField1,
+                     "2", ManageParameters.SearchParam_SortByTypes.ID))
+                    Description = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.NumField1,
+                     "2", ManageParameters.SearchParam_SortByTypes.Description)
                 Case eChequeStatus.Used
-                    ID = CLng(typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-                     "3", ManageParameters.SearchParam_SortByTypes.bytParamValue))
-                    Description = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-                     "3", ManageParameters.SearchParam_SortByTypes.bytParamDescription)
+                    ID = CLng(typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.NumField1,
+                     "3", ManageParameters.SearchParam_SortByTypes.ID))
+                    Description = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.NumField1,
+                     "3", ManageParameters.SearchParam_SortByTypes.Description)
                 Case eChequeStatus.Void
-                    ID = CLng(typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-                     "4", ManageParameters.SearchParam_SortByTypes.bytParamValue))
-                    Description = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-                     "4", ManageParameters.SearchParam_SortByTypes.bytParamDescription)
+                    ID = CLng(typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.NumField1,
+                     "4", ManageParameters.SearchParam_SortByTypes.ID))
+                    Description = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.NumField1,
+                     "4", ManageParameters.SearchParam_SortByTypes.Description)
                 Case Else
-                    ID = CLng(typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-                     "1", ManageParameters.SearchParam_SortByTypes.bytParamValue))
-                    Description = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-                     "1", ManageParameters.SearchParam_SortByTypes.bytParamDescription)
+                    ID = CLng(typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.NumField1,
+                     "1", ManageParameters.SearchParam_SortByTypes.ID))
+                    Description = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", ManageParameters.SearchParam_Types.NumField1,
+                     "1", ManageParameters.SearchParam_SortByTypes.Description)
             End Select
         End Sub
     End Class

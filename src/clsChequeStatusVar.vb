@@ -29,7 +29,7 @@ Public Class clsChequeStatusVar
 
     End Sub
 
-    Public Shared Function GetValue(eStatus As eChequeStatus, typConnection As clsConnectionVars, Optional eReturnField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Parameter_ID) As String
+    Public Shared Function GetValue(eStatus As eChequeStatus, typConnection As clsConnectionVars, Optional eReturnField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
         Dim sRetval As String = ""
         Dim dtView As System.Data.DataView
         Try
@@ -46,7 +46,7 @@ Public Class clsChequeStatusVar
                     Case ManageParameters.ReturnTypes.Description
                         sRetval = dtView.Item(0).Item("Description").ToString
 
-                    Case ManageParameters.ReturnTypes.Parameter_ID
+                    Case ManageParameters.ReturnTypes.ID
                         sRetval = dtView.Item(0).Item("ID").ToString
 
                     Case ManageParameters.ReturnTypes.NumField1

@@ -8,9 +8,9 @@ Public Class clsClientPreferences
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     'There is no ds
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' lRow must be a valid row index. Out of range, the exception is caught and
                     ' the object returned so far is only partly filled.
                     Dim rowData As DataRow = dtsDataset.Tables(0).Rows(lRow)
@@ -51,7 +51,7 @@ Public Class clsClientPreferences
 
                     rowData = Nothing
 
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     'Dataset couldn't be created - an error occurred
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
@@ -385,10 +385,10 @@ Public Class clsClientPreferences
             sSQL = sSQL & " WHERE FieldName = '" & Replace(sClientPrefName, "'", "''") & "'"
             dtsResultSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResultSet)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     'We have a dataset
                     Return dtsResultSet.Tables(0).Rows(0)(0)
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     'Dataset couldn't be created - an error occurred
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
@@ -413,7 +413,7 @@ Public Class clsClientPreferences
             sSQL = sSQL & " WHERE FieldName = '" & Replace(sClientPrefName, "'", "''") & "'"
             dtsResultSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResultSet)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ''We have a dataset
                     If IsDBNull(dtsResultSet.Tables(0).Rows(0).Item("YesNo")) Then
                         'Supplied DefaultYesNo Value

@@ -46,7 +46,7 @@ Public Class clsComPortCommands
                         End If
                         typComPortCommands.Active = .Item("Active")
                     End With
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -296,7 +296,7 @@ Public Class clsComPortCommands
             sSQL = GetSQL_ComPortCommands(typConnection, sCriteria)
             Dim dtsDataSet As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' Any error reports the code as taken, so a failed check never reads as free.
                     Return True
@@ -343,7 +343,7 @@ Public Class clsComPortCommands
             End If
             Dim DS As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(DS)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.True

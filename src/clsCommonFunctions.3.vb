@@ -479,7 +479,7 @@ Partial Public Class clsCommonFunctions
             chlHandler = typConnection.chlHandler
 
             ' Gets the number settings
-            prmAutoNumber = clsParamVar.GetClass(typConnection, "AUTO_NUMBER", ManageParameters.ReturnTypes.gintReturnClass, sAutoNumber, False)
+            prmAutoNumber = clsParamVar.GetClass(typConnection, "AUTO_NUMBER", ManageParameters.ReturnTypes.Code, sAutoNumber, False)
 
             ' The AUTO_NUMBER row supplies NumField1 as the digit count, NumField2 as the starting
             ' number, TextField1 as the table, TextField2 as the column, TextField3 as the prefix
@@ -627,12 +627,12 @@ Partial Public Class clsCommonFunctions
             dsValue = typConnection.dbcConnector.GetDataSet(sNumber)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsValue)
-                Case desResult.desError
+                Case DBConnector.TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return ""
-                Case desResult.desEmpty
+                Case DBConnector.TrueFalseErrorType.True
                     Return ""
-                Case desResult.desFind
+                Case DBConnector.TrueFalseErrorType.False
                     sMysqlGen = dsValue.Tables(0).Rows(0).Item(0)
 
                     ' Text comparison works because both values share prefix, suffix and width.

@@ -28,8 +28,8 @@ Partial Public Class clsCommonFunctions
         Dim chlHandler As CentralHandlerLibrary.Handler
 
         Try
-            dbcConnector = typConnection.dbcConnector()
-            chlHandler = typConnection.chlHandler()
+            dbcConnector = typConnection.dbcConnector
+            chlHandler = typConnection.chlHandler
             Dim sAlias As String = ""
 
             ' Without a connector the result is an empty string, so the caller's SELECT list
@@ -43,7 +43,7 @@ Partial Public Class clsCommonFunctions
             End If
 
             ' With LANGCOMBO off, sMLTable is not used, so no ML join is needed.
-            If Not clsParamVar.GetFlag(typConnection, "SYS_PREFERENCES", ReturnTypes.End_User_Admin, "LANGCOMBO", ReturnTypes.Option_Parameter, False) Then
+            If Not clsParamVar.GetFlag(typConnection, "SYS_PREFERENCES", ReturnTypes.Code, "LANGCOMBO", ReturnTypes.FlagField1, False) Then
                 sRETURN_SQL = "[" & sDefaultTable & "].[" & sFieldName & "] " & sAlias
             Else
                 Dim sIF_THEN_ELSE_START As String = ""
@@ -420,7 +420,7 @@ Partial Public Class clsCommonFunctions
 
             ' When the language flag is off, the plain columns are used even if the caller
             ' asked for ML.
-            If Not clsParamVar.GetFlag(typConnection, "SYS_PREFERENCES", ReturnTypes.End_User_Admin, "LANGCOMBO", ReturnTypes.Option_Parameter, False) Then
+            If Not clsParamVar.GetFlag(typConnection, "SYS_PREFERENCES", ReturnTypes.Code, "LANGCOMBO", ReturnTypes.FlagField1, False) Then
                 bIsML = False
             End If
 
@@ -492,7 +492,7 @@ Partial Public Class clsCommonFunctions
             '* values                                                          *
             '*******************************************************************
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.Result
+                Case DBConnector.TrueFalseErrorType.False
                     ' Outputs are set only when exactly one row matches. No match, or two rows
                     ' from the TOP 2 query, leaves lID, sCode and sDescription unchanged and
                     ' returns False.
@@ -503,7 +503,7 @@ Partial Public Class clsCommonFunctions
                         bReturn = True
                     End If
 
-                Case DBConnector.TrueFalseErrorType.Err_True
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
             End Select
 
@@ -583,7 +583,7 @@ Partial Public Class clsCommonFunctions
             ' TRANSLATIONS parameter whose code is sAssignTranslation.
             If txtTest.Text.Trim = String.Empty Then
 
-                sDefault_Parameter_ID = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, sAssignTranslation, SearchParam_SortByTypes.Order)
+                sDefault_Parameter_ID = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, sAssignTranslation, SearchParam_SortByTypes.ID)
                 sAssignCode = sDefault_Parameter_ID
                 sAssignDesc = sDefault_Parameter_ID
             Else
@@ -644,14 +644,14 @@ Partial Public Class clsCommonFunctions
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
                 ' A database error is reported and then treated as a duplicate, returning
                 ' True.
-                Case DBConnector.TrueFalseErrorType.Err_True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.Err_False
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.Result
+                Case DBConnector.TrueFalseErrorType.False
                     ' When there are several matches, lExistID gets the ID of the first row
                     ' returned.
                     lExistID = ds.Tables(0).Rows(0).Item("ID")

@@ -7,7 +7,7 @@ Imports DevExpress.XtraGrid.Views
 Imports DevExpress.XtraTab
 Imports System.Text.RegularExpressions
 Imports LANTAVIA_Enums
-Imports LANTAVIAGrid
+Imports ICSGrid
 Imports CommonLibrary
 
 Partial Public Class clsCommonFunctions

@@ -78,9 +78,9 @@ Partial Public Class clsCommonFunctions
             Dim oPrintPreview As Print_Preview.PrintPreview = New Print_Preview.PrintPreview(False)
             ' Arial 10 point is the default when no font is given.
             If fntFont Is Nothing Then fntFont = New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Point)
-            Dim sPrintFormat As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", Type:=ManageParameters.ReturnTypes.VALUE, DefaultVal:=sTextToPDFParamFormat, ReturnType:=ManageParameters.ReturnTypes.DEFAULT_VALUE)
-            Dim sHeight As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", Type:=ManageParameters.ReturnTypes.VALUE, DefaultVal:=sTextToPDFParamFormat, ReturnType:=ManageParameters.ReturnTypes.WIDTH)
-            Dim sWidth As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", Type:=ManageParameters.ReturnTypes.VALUE, DefaultVal:=sTextToPDFParamFormat, ReturnType:=ManageParameters.ReturnTypes.LEFT_MARGIN)
+            Dim sPrintFormat As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", eSearchField:=ManageParameters.ReturnTypes.VALUE, objSearchValue:=sTextToPDFParamFormat, eReturnField:=ManageParameters.ReturnTypes.Value)
+            Dim sHeight As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", eSearchField:=ManageParameters.ReturnTypes.VALUE, objSearchValue:=sTextToPDFParamFormat, eReturnField:=ManageParameters.ReturnTypes.NumField1)
+            Dim sWidth As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", eSearchField:=ManageParameters.ReturnTypes.VALUE, objSearchValue:=sTextToPDFParamFormat, eReturnField:=ManageParameters.ReturnTypes.NumField2)
             If sHeight = "" Then sHeight = "297" ' Standard a4 height
             If sWidth = "" Then sWidth = "200" ' Standard a4 width  (we want to consider double sided printing, and the duplexer won't manage narrow columns of text. Standard a4 is 210 so just go slightly less for margins)
             ' Wraps the text to the page size, so each element is one printed line.

@@ -311,7 +311,7 @@ Partial Public Class clsCommonFunctions
     Public Shared Function GetTranslation(ByVal sSearch As String, ByVal typConnection As clsConnectionVars) As String
         Dim blnRetVal As Boolean = False
         Try
-            Dim oReturnData As Object = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.TextField2, sSearch, SearchParam_SortByTypes.SearchArgument)
+            Dim oReturnData As Object = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.TextField2, sSearch, SearchParam_SortByTypes.ID)
             ' An empty lookup result returns the search text unchanged, so untranslated text
             ' passes through.
             If oReturnData = "" Then Return sSearch Else Return CStr(oReturnData)

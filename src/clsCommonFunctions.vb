@@ -54,7 +54,7 @@ Partial Public Class clsCommonFunctions
         Try
             ' Any result other than T, including an error result, is reported as the lock being
             ' lost and gives False.
-            If clsRecordLock.CheckLock(typRecordLock, True, typConnection) <> DBConnector.TrueFalseErrorType.T Then
+            If clsRecordLock.CheckLock(typRecordLock, True, typConnection) <> DBConnector.TrueFalseErrorType.True Then
                 typConnection.chlHandler.MLMsg_Handler("stdNotLockedError", MsgBoxStyle.Exclamation)
             Else
                 StillHaveLock = True
@@ -76,7 +76,7 @@ Partial Public Class clsCommonFunctions
         Try
             ' Only a result of F counts as free; T and any error result both count as locked.
             ' sLockedBy is passed to CheckLock and then shown in the message.
-            CanObtainLock = (clsRecordLock.CheckLock(PopulateRecordLock(lReferenceID, lLockTypeID, sReferenceCode, typConnection), False, typConnection, sLockedBy) = DBConnector.TrueFalseErrorType.F)
+            CanObtainLock = (clsRecordLock.CheckLock(PopulateRecordLock(lReferenceID, lLockTypeID, sReferenceCode, typConnection), False, typConnection, sLockedBy) = DBConnector.TrueFalseErrorType.False)
             If CanObtainLock = False Then
                 'Not available for editing
                 If sLockType <> "" Then
@@ -103,7 +103,7 @@ Partial Public Class clsCommonFunctions
         Try
             typLock = PopulateRecordLock(lReferenceID, lLockTypeID, sReferenceCode, typConnection, lUserID)
             ' The lock is written only after CheckLock reports that no one holds it.
-            bOK = (clsRecordLock.CheckLock(typLock, False, typConnection, sLockedBy) = DBConnector.TrueFalseErrorType.F)
+            bOK = (clsRecordLock.CheckLock(typLock, False, typConnection, sLockedBy) = DBConnector.TrueFalseErrorType.False)
             'Check the lock and get the lock number if an error etc.
             'Make sure that no-one else has the lock
             If bOK = True Then
@@ -359,7 +359,7 @@ Partial Public Class clsCommonFunctions
         Try
             ' Val reads only a leading number and gives 0 for text, so anything other than the ID
             ' returned by GetID is No.
-            If Val(sValue) = clsParamVar.GetID(typConnection, "YESNO", 1, ManageParameters.ReturnTypes.LongID) Then
+            If Val(sValue) = clsParamVar.GetID(typConnection, "YESNO", 1, ManageParameters.ReturnTypes.NumField1) Then
                 DetermineYesNo = DBConnector.YesNoType.Yes
             Else
                 DetermineYesNo = DBConnector.YesNoType.No

@@ -1129,7 +1129,7 @@ Public Class clsCompanyChild
         ' EMAIL_SETUP type.
         Try
             'get multi-company email config details
-            Dim lEmailType As Long = CLng(Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", ManageParameters.SearchParam_Types.Number, 4, ManageParameters.SearchParam_SortByTypes.SortOrder)))
+            Dim lEmailType As Long = CLng(Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", ManageParameters.SearchParam_Types.NumField1, 4, ManageParameters.SearchParam_SortByTypes.SortOrder)))
 
             'Now get the email parameters from EMAIL_SEUTP   
             Dim typEmailParams As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.Description, lEmailType)

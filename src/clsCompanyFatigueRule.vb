@@ -13,7 +13,7 @@ Public Class clsCompanyFatigueRule
         Try
             Dim typDataStatus As TrueFalseErrorType
             typDataStatus = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If typDataStatus <> TrueFalseErrorType.Err Then
+            If typDataStatus <> TrueFalseErrorType.Error Then
                 If typDataStatus = TrueFalseErrorType.True Then Exit Try
 
                 With dtsDataset.Tables(0).Rows(lRow)

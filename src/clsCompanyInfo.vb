@@ -40,7 +40,7 @@ Public Class clsCompanyInfo
                 ' Comparing a Long with Nothing compares it with 0, so a lookup that returns 0 is
                 ' repeated on the next call. The cached payment method is set from GSTTypeID
                 ' below, before the SQL runs, so it changes whether or not the update succeeds.
-                _lCashTypeID = typConnection.prmParameters.GetParamID("GST_PAYMENT_METHOD", SearchParam_Types.ParamName, 1, SearchParam_SortByTypes.ParamID)
+                _lCashTypeID = typConnection.prmParameters.GetParamID("GST_PAYMENT_METHOD", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID)
             End If
 
             'If the paid Payment Method is NOT cash, we will use Accrual payment method
@@ -193,7 +193,7 @@ Public Class clsCompanyInfo
             ' is a read error.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
 
                     'Getting the reference to the dataset table
                     datRow = dtsDataset.Tables(0).Rows(lRow)
@@ -229,7 +229,7 @@ Public Class clsCompanyInfo
                     'Clearing the data row object
                     datRow = Nothing
 
-                Case DBConnector.TrueFalseErrorType.TRUE
+                Case DBConnector.TrueFalseErrorType.True
                     'No records found
 
                 Case Else
@@ -455,7 +455,7 @@ Public Class clsCompanyInfo
             'Checking GST method
             'Caching the Cash Payment method ID - the ID is assigned when the DBs are updated.
             If _lCashTypeID = Nothing Then
-                _lCashTypeID = typConnection.prmParameters.GetParamID("GST_PAYMENT_METHOD", SearchParam_Types.ParamName, 1, SearchParam_SortByTypes.ParamID)
+                _lCashTypeID = typConnection.prmParameters.GetParamID("GST_PAYMENT_METHOD", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID)
             End If
 
             ' GetCompanyInfo reads the row with MAX(ID), while this reads TOP 1 with no order. The
@@ -467,10 +467,10 @@ Public Class clsCompanyInfo
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
 
-                Case DBConnector.TrueFalseErrorType.TRUE
+                Case DBConnector.TrueFalseErrorType.True
                     'No records found
 
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     'There are some records
 
                     'Getting the first record, assuming this is the only record

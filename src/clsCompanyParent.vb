@@ -259,15 +259,15 @@ End Function
 
             ' Val turns a missing or non-numeric parameter into 0, which then selects the
             ' EMAIL_SETUP entry keyed "0".
-            Dim lEmailType As Long = Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", SearchParam_Types.cboCombo, CStr(4), SearchParam_SortByTypes.bySortOrder))
-            Dim typEmailSetup As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.byDescription, CStr(lEmailType))
+            Dim lEmailType As Long = Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", SearchParam_Types.NumField1, CStr(4), SearchParam_SortByTypes.SortOrder))
+            Dim typEmailSetup As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Description, CStr(lEmailType))
             ' ID 0 means no mail setup was found; the user is told and nothing is sent.
             If typEmailSetup.ID = 0 Then
                 typConnection.chlHandler.MLMsg_Handler("MultiCompanyEmailMissingDetails", MsgBoxStyle.Exclamation)
                 Return False
             End If
 
-            Dim clsMailer As New clsMail(typEmailSetup.TextField1)
+            Dim clsMailer As New CentralHandlerLibrary.clsMail(typEmailSetup.TextField1)
             ' A failed send shows the mailer's error but still returns True; False comes only from
             ' missing setup or an exception.
             If clsMailer.SendMail(sSubject, sMessage, typEmailSetup.Description, typEmailSetup.TextField2) = False Then

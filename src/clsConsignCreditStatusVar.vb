@@ -11,7 +11,7 @@ Public Class clsConsignCreditStatusVar
 
     Public Shared Function GetData(ByVal eStatus As e_ConsignCreditStatus, _
                                 ByVal typConnection As clsConnectionVars, _
-                                Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.parVariable) As String
+                                Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
         Dim strData As String = ""
         Try
             'Check Language

@@ -42,7 +42,7 @@ Partial Public Class clsConsignment
                 ' added to the delivery date.
                 If typConsignment.DeliveryTimeFrom.Hour > 0 Then typManifest.EstFinishDateTime = typManifest.EstFinishDateTime.AddMinutes(typConsignment.DeliveryTimeFrom.Subtract(typConsignment.DeliveryTimeFrom.Date).TotalMinutes)
                 typManifest.DateEntered = Today
-                typManifest.StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.ReturnID, False)
+                typManifest.StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.NumField1, False)
                 If typConsignment.PickupDepotID > 0 And typConsignment._FromDepotCode = "" Then
                     Dim depot As New clsTMS_Depot
                     depot.GetDetails(typConsignment.PickupDepotID, typConsignment._FromDepotCode, typConsignment._FromDepotDesc, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
@@ -84,17 +84,17 @@ Partial Public Class clsConsignment
             strSql = "SELECT ID " &
                      "FROM TMS_ConsignmentPlanning " &
                      "WHERE ConsignmentID = " & lConsignmentID &
-                     " AND InActualFlag = " & CInt(YesNoType.IsYes) &
-                     " AND OutActualFlag = " & CInt(YesNoType.IsNo)
-            strSql &= " AND OutProposedFlag = " & CInt(YesNoType.IsNo)
+                     " AND InActualFlag = " & CInt(YesNoType.Yes) &
+                     " AND OutActualFlag = " & CInt(YesNoType.No)
+            strSql &= " AND OutProposedFlag = " & CInt(YesNoType.No)
 
             datData = typConnection.dbcConnector.GetDataSet(strSql)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(datData)
-                Case DBConnector.TrueFalseErrorType.IsError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Try
 
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     ' Loop through, adding the values to the array
                     For Each rowItem As DataRow In datData.Tables(0).Rows
                         lstRecords.Add(rowItem.Item("ID"))
@@ -117,16 +117,16 @@ Partial Public Class clsConsignment
     Public Shared Sub SetConsignmentPreDeliveryFlag(typConsignment As cls_TMS_Consignment, typConnection As clsConnectionVars)
 
         Try
-            typConsignment.RequiresPreDelivery = YesNoType.IsNo
+            typConsignment.RequiresPreDelivery = YesNoType.No
 
             ' The sender lookup runs only when pickup is not automatic and a sender is set.
-            If typConsignment.AutoPickup = 0 And typConsignment.SenderID > 0 AndAlso clsSenderReceiver.GetSenderReceiver(typConsignment.SenderID, typConnection).PreDeliveryConfirmation = YesNoType.IsYes Then
-                typConsignment.RequiresPreDelivery = YesNoType.IsYes
+            If typConsignment.AutoPickup = 0 And typConsignment.SenderID > 0 AndAlso clsSenderReceiver.GetSenderReceiver(typConsignment.SenderID, typConnection).PreDeliveryConfirmation = YesNoType.Yes Then
+                typConsignment.RequiresPreDelivery = YesNoType.Yes
                 Exit Sub
             End If
 
-            If typConsignment.AutoDelivery = 0 And typConsignment.ReceiverID > 0 AndAlso clsSenderReceiver.GetSenderReceiver(typConsignment.ReceiverID, typConnection).PreDeliveryConfirmation = YesNoType.IsYes Then
-                typConsignment.RequiresPreDelivery = YesNoType.IsYes
+            If typConsignment.AutoDelivery = 0 And typConsignment.ReceiverID > 0 AndAlso clsSenderReceiver.GetSenderReceiver(typConsignment.ReceiverID, typConnection).PreDeliveryConfirmation = YesNoType.Yes Then
+                typConsignment.RequiresPreDelivery = YesNoType.Yes
                 Exit Sub
             End If
 
@@ -135,14 +135,14 @@ Partial Public Class clsConsignment
             ' threshold of 5, a cubic of 5 does not require pre-delivery; 6 does.
             If iPreDeliveryRequiredCubicity > 0 _
             AndAlso iPreDeliveryRequiredCubicity < typConsignment.GetTotalCubic(-1) Then
-                typConsignment.RequiresPreDelivery = YesNoType.IsYes
+                typConsignment.RequiresPreDelivery = YesNoType.Yes
                 Exit Sub
             End If
 
             Dim lHomeDeliveryFreightTypeID As Int64 = clsClientPreferences.GetClientPrefDefaultID("CN_HOMEDELIVERY_FT", typConnection)
             If lHomeDeliveryFreightTypeID > 0 _
             AndAlso typConsignment.FreightTypeID = lHomeDeliveryFreightTypeID Then
-                typConsignment.RequiresPreDelivery = YesNoType.IsYes
+                typConsignment.RequiresPreDelivery = YesNoType.Yes
             End If
 
         Catch ex As Exception
@@ -219,7 +219,7 @@ Partial Public Class clsConsignment
             ' pre-delivery flag.
             If clsClientPreferences.GetClientPrefDefaultID("USE_CONSIGN_PRE_DELIV", typConnection) = clsYesNoVar.Yes(typConnection) Then SetConsignmentPreDeliveryFlag(typConsignment, typConnection)
 
-            typConsignment._PhysicalStatusValue = CType(clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", typConsignment.PhysicalStatusID, ManageParameters.ReturnTypes.ReturnID, False), eConsignOperStatus)
+            typConsignment._PhysicalStatusValue = CType(clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", typConsignment.PhysicalStatusID, ManageParameters.ReturnTypes.NumField1, False), eConsignOperStatus)
             If typConsignment._PhysicalStatusValue = eConsignOperStatus.Confirmed Then
                 ' The actual pickup date is reset to Now on every save while the status is
                 ' Confirmed.
@@ -287,7 +287,7 @@ Partial Public Class clsConsignment
                     ' Status parameter 2 is the same ID used as the confirmed status for the SMS
                     ' rules below.
                     If typConsignment.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 2,
-                                                                           ManageParameters.ReturnTypes.ReturnID, False) Then
+                                                                           ManageParameters.ReturnTypes.NumField1, False) Then
                         bReturn = clsTMS_Container.UpdateConsignmentToContainer(typConsignment._ContainerID, typConsignment.ID, typConnection)
                     End If
                 End If
@@ -366,10 +366,10 @@ Partial Public Class clsConsignment
             End If
 
             ' An external freight type triggers the split even when full item tracking is off.
-            Dim bExternalConsign As Boolean = clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.ReturnValue, typConsignment.FreightTypeID,
-                                                                  ManageParameters.ReturnTypes.ReturnFlagValue, False)
+            Dim bExternalConsign As Boolean = clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.ID, typConsignment.FreightTypeID,
+                                                                  ManageParameters.ReturnTypes.FlagField1, False)
 
-            If bReturn AndAlso (Val(_typManifestDefaults(typConnection).GetValue("FULL_ITEM_TRACKING", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.IsYes, ManageParameters.ReturnTypes.ReturnValue) Or bExternalConsign) Then
+            If bReturn AndAlso (Val(_typManifestDefaults(typConnection).GetValue("FULL_ITEM_TRACKING", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Or bExternalConsign) Then
                 Select Case clsConsignmentStatusVar.GetEnumValue(typConsignment.PhysicalStatusID, typConnection)
                     ' Pending To Confirmed is a range over the enum's numeric values, so every
                     ' status declared between Pending and Confirmed also skips the split.
@@ -379,15 +379,15 @@ Partial Public Class clsConsignment
                     Case Else
                         ' Consolidated children are never split here. bInTransaction is False
                         ' after this call has committed its own transaction.
-                        If typConsignment.IsConsolidatedChild = YesNoType.IsNo Then clsConsignmentPlanning.SplitConsignment(typConsignment.ID, bInTransaction, typConnection, False, typConsignment)
+                        If typConsignment.IsConsolidatedChild = YesNoType.No Then clsConsignmentPlanning.SplitConsignment(typConsignment.ID, bInTransaction, typConnection, False, typConsignment)
                 End Select
             End If
 
             ' Remove or raise consignment pending SMS if required
             If bReturn Then
                 ' Status parameters 0 and 2 are taken as pending and confirmed.
-                Dim lConsignPendingStatusID As Int64 = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 0, ManageParameters.ReturnTypes.ReturnID, False)
-                Dim lConsignConfirmedStatusID As Int64 = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 2, ManageParameters.ReturnTypes.ReturnID, False)
+                Dim lConsignPendingStatusID As Int64 = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 0, ManageParameters.ReturnTypes.NumField1, False)
+                Dim lConsignConfirmedStatusID As Int64 = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False)
                 ' When the save succeeded, pickup and delivery SMS logs are removed for automatic
                 ' legs and created for manual ones. These calls run after the commit when this
                 ' call owned the transaction.
@@ -534,7 +534,7 @@ Partial Public Class clsConsignment
                     strSubTotalCharge = vbNewLine & typConnection.chlHandler.GetMLMessage("cls_Consignment_3",
                     {typConnection.mlpProcessor.FormatNumber(.OrgSubTotal, "CURRENCY")})
 
-                    If .OverrideSubTotal = YesNoType.IsYes Then
+                    If .OverrideSubTotal = YesNoType.Yes Then
                         strSubTotalCharge_Override = vbNewLine & typConnection.chlHandler.GetMLMessage("cls_Consignment_4",
                         {typConnection.mlpProcessor.FormatNumber(.SubTotal, "CURRENCY")})
                     End If

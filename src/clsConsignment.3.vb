@@ -177,8 +177,8 @@ Partial Public Class clsConsignment
 
                 rsTemp = typConnection.dbcConnector.GetDataSet(strSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(rsTemp)
-                    Case TrueFalseErrorType.Error_Has_Occured : typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical) : blnReturn = False
-                    Case TrueFalseErrorType.Is_Not_Empty
+                    Case TrueFalseErrorType.Error : typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical) : blnReturn = False
+                    Case TrueFalseErrorType.False
 
                         'Is this consignment created for a customer order?
                         lCustomerOrderID = rsTemp.Tables(0).Rows(0).Item("CustomerOrderID")
@@ -208,8 +208,8 @@ Partial Public Class clsConsignment
                             strSQL = "SELECT OrderImported, OrderNo + '-' + BackOrderNo AS OrderNo FROM CustomerOrder WHERE ID = " & lCustomerOrderID
                             rsTemp = typConnection.dbcConnector.GetDataSet(strSQL)
                             Select Case typConnection.dbcConnector.DatasetIsEmpty(rsTemp)
-                                Case TrueFalseErrorType.Error_Has_Occured : typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical) : blnReturn = False
-                                Case TrueFalseErrorType.Is_Not_Empty
+                                Case TrueFalseErrorType.Error : typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical) : blnReturn = False
+                                Case TrueFalseErrorType.False
                                     ' If the order row is missing, eInterface and strOrderNo
                                     ' keep their initial values.
                                     eInterface = CType(rsTemp.Tables(0).Rows(0).Item("OrderImported"), YesNoType)
@@ -225,7 +225,7 @@ Partial Public Class clsConsignment
 
                             ' Any OrderImported value other than NotSet creates an advice:
                             ' False when cancelling, True after delivery or POD.
-                            If eInterface <> YesNoType.NotSet Then
+                            If eInterface <> YesNoType.No Then
                                 If eOperStatus = eConsignOperStatus.Cancelled Then
                                     If blnReturn Then
                                         blnReturn = clsGMStockTransactionAdvice.AddCustomerOrderAdvice(lCustomerOrderID, False, typConnection)
@@ -314,9 +314,9 @@ Partial Public Class clsConsignment
             ' An empty or failed query returns Nothing, not an empty list, so callers must
             ' test for Nothing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.Error_Has_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.Is_Not_Empty
+                Case TrueFalseErrorType.False
                     Dim theList As New List(Of cls_TMS_Consignment)
                     For Each dtrRow As DataRow In dstDataset.Tables(0).Rows
                         Dim theItem As New cls_TMS_Consignment

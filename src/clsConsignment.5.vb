@@ -474,7 +474,7 @@ Partial Public Class clsConsignment
             ' keep the previous one.
             typConsignment._ChargeTypePricingCodeID = 0
             If typConsignment.ChargeTypeID > 0 Then
-                Dim typParameter As String = clsParamVar.GetValue(typConnection, "CHARGE_TYPE_FEATURES", ReturnTypes.valText, typConsignment.ChargeTypeID, ReturnTypes.valValueText, False, False).ToString()
+                Dim typParameter As String = clsParamVar.GetValue(typConnection, "CHARGE_TYPE_FEATURES", ReturnTypes.ID, typConsignment.ChargeTypeID, ReturnTypes.Value, False, False).ToString()
                 ' Val reads the leading number of the parameter text and gives 0 when the text
                 ' does not start with one. For example, "12 abc" gives 12 and "" gives 0.
                 typConsignment._ChargeTypePricingCodeID = Val(typParameter)

@@ -480,7 +480,7 @@ Partial Public Class clsConsignment
 			' Only ynYes increments PrintCount and stamps PrintDate with the server clock. Any
 			' other YesNoType value resets PrintCount to 0 and leaves PrintDate as it was. A
 			' NULL PrintCount stays NULL after PrintCount + 1 under SQL arithmetic rules.
-			If ynPrinted = YesNoType.ynYes Then
+			If ynPrinted = YesNoType.Yes Then
 				sReturnSQL = sReturnSQL & " , PrintCount = PrintCount + 1 "
 				sReturnSQL = sReturnSQL & " , PrintDate = getdate() "
 

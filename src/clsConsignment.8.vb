@@ -224,7 +224,7 @@ Partial Public Class clsConsignment
     ''' <param name="typConnection"></param>
     ''' <returns>if the consignment is parent or child returns true</returns>
     ''' <remarks></remarks>
-    Public Shared Function GetConsignmentConsolidateFlag(ByVal lConsignmentID As Long, ByVal typConnection As Connection.clsConnectionVars) As Boolean
+    Public Shared Function GetConsignmentConsolidateFlag(ByVal lConsignmentID As Long, ByVal typConnection As clsConnectionVars) As Boolean
         Try
 
             ' setup the SQL.
@@ -272,7 +272,7 @@ Partial Public Class clsConsignment
     Public Shared Sub PrintConsignment(ByVal lConsignmentID As Long, ByVal typConnection As clsConnectionVars)
         Try
             ' create a form.
-            Dim frmICSForms As New clsICSForms(typConnection, Reporting.enumICSFormsReportItem.Consignment)
+            Dim frmICSForms As New clsICSForms(typConnection, enumICSFormsReportItem.Consignment)
             ' check if there are copies to be done on the consignment.
             Dim clsCopiesColl As List(Of clsICSForms.CopyDetail) = GetConsignmentCopies(typConnection)
             ' see if there are any copies to be done.
@@ -305,7 +305,7 @@ Partial Public Class clsConsignment
     Public Shared Sub PrintConsignment(ByVal lConsignmentID As Long, ByVal icoFormIcon As System.Drawing.Icon, ByVal typConnection As clsConnectionVars)
         Try
             ' create a form.
-            Dim frmICSForms As New clsICSForms(typConnection, icoFormIcon, Reporting.enumICSFormsReportItem.Consignment)
+            Dim frmICSForms As New clsICSForms(typConnection, icoFormIcon, enumICSFormsReportItem.Consignment)
             ' check if there are copies to be done on the consignment.
             Dim clsCopiesColl As List(Of clsICSForms.CopyDetail) = GetConsignmentCopies(typConnection)
             ' see if there are any copies to be done.
@@ -336,7 +336,7 @@ Partial Public Class clsConsignment
     Public Shared Sub PrintConsignment(ByVal lConsignmentID As Long, ByVal icoFormIcon As System.Drawing.Icon, ByVal pstSettings As System.Drawing.Printing.PrinterSettings, ByVal typConnection As clsConnectionVars)
         Try
             ' create a form.
-            Dim frmICSForms As New clsICSForms(typConnection, icoFormIcon, Reporting.enumICSFormsReportItem.Consignment, enumICSFormsOutputDestination.DirectToPrinter)
+            Dim frmICSForms As New clsICSForms(typConnection, icoFormIcon, enumICSFormsReportItem.Consignment, enumICSFormsOutputDestination.DirectToPrinter)
             ' check if there are copies to be done on the consignment.
             Dim clsCopiesColl As List(Of clsICSForms.CopyDetail) = GetConsignmentCopies(typConnection)
             ' see if there are any copies to be done.
@@ -369,7 +369,7 @@ Partial Public Class clsConsignment
     Public Shared Sub PrintConsignment(ByVal lstConsignmentID As List(Of Long), ByVal icoFormIcon As System.Drawing.Icon, ByVal pstSettings As System.Drawing.Printing.PrinterSettings, ByVal typConnection As clsConnectionVars)
         Try
             ' create a form.
-            Dim frmICSForms As New clsICSForms(typConnection, icoFormIcon, Reporting.enumICSFormsReportItem.Consignment, enumICSFormsOutputDestination.DirectToPrinter)
+            Dim frmICSForms As New clsICSForms(typConnection, icoFormIcon, enumICSFormsReportItem.Consignment, enumICSFormsOutputDestination.DirectToPrinter)
             ' check if there are copies to be done on the consignment.
             Dim clsCopiesColl As List(Of clsICSForms.CopyDetail) = GetConsignmentCopies(typConnection)
             ' see if there are any copies to be done.
@@ -450,17 +450,17 @@ Partial Public Class clsConsignment
 
                     End If
 
-                    clsCommonFunctions.GenericPrintICSForm(typConnection, Reporting.enumICSFormsReportItem.Consignment_Label,
+                    clsCommonFunctions.GenericPrintICSForm(typConnection, enumICSFormsReportItem.Consignment_Label,
                                     "ConsignmentID", CLng(lConsignmentID), pstSettings, enumICSFormsOutputDestination.DirectToPrinter, 1, lngFRM_HDR_ID, Nothing)
 
                 Else
-                    clsCommonFunctions.GenericPrintICSForm(typConnection, Reporting.enumICSFormsReportItem.Consignment_Label,
+                    clsCommonFunctions.GenericPrintICSForm(typConnection, enumICSFormsReportItem.Consignment_Label,
                                     "ConsignmentID", CLng(lConsignmentID), Nothing, enumICSFormsOutputDestination.Unknown, 1, lngFRM_HDR_ID, Nothing)
 
                 End If
             Else
                 'Use original call to get labels as none reconfigured in Global preferences
-                clsCommonFunctions.GenericPrintICSForm(typConnection, Reporting.enumICSFormsReportItem.Consignment_Label,
+                clsCommonFunctions.GenericPrintICSForm(typConnection, enumICSFormsReportItem.Consignment_Label,
                                 "ConsignmentID", CLng(lConsignmentID), Nothing, enumICSFormsOutputDestination.Unknown, 1, 0, Nothing)
             End If
         Catch ex As Exception
@@ -475,14 +475,14 @@ Partial Public Class clsConsignment
     ''' <param name="typConnection">The connection object.</param>
     ''' <returns>A populated list of form copies.</returns>
     ''' <remarks></remarks>
-    Public Shared Function GetConsignmentCopies(ByVal typConnection As Connection.clsConnectionVars) As List(Of clsICSForms.CopyDetail)
+    Public Shared Function GetConsignmentCopies(ByVal typConnection As clsConnectionVars) As List(Of clsICSForms.CopyDetail)
         ' create the list.
         Dim clsReturn As New List(Of clsICSForms.CopyDetail)
         ' get the copies parameters and param values.
         Try
             ' get the consignment defaults to see if we do multiple copies.
             ' -- see if the parameters have already been loaded into memory.
-            Dim cls_typConsignmentDefaults As ManageParameters.cls_Param = get__typConsignmentDefaults(typConnection)
+            Dim cls_typConsignmentDefaults As clsDefaultValueVar = _typConsignmentDefaults(typConnection)
 
             ' see if we we need to do multiple copies.
             If cls_typConsignmentDefaults.GetValue_DefaultValue("CN_MULTIPLECOPIES") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID) Then
@@ -644,7 +644,7 @@ Partial Public Class clsConsignment
     ''' <param name="typConnection">The connection object.</param>
     ''' <returns>The number of days.</returns>
     ''' <remarks></remarks>
-    Public Shared Function GetDeliveryDays(ByVal typConnection As Connection.clsConnectionVars) As Integer
+    Public Shared Function GetDeliveryDays(ByVal typConnection As clsConnectionVars) As Integer
         Try
             ' get the param.
             Dim typDeliveryDays As cls_Param = clsParamVar.GetClass(typConnection, "SYS_PREFERENCES", ReturnTypes.Description, "CN_DELIVERDAYS", False)
@@ -671,9 +671,9 @@ Partial Public Class clsConsignment
     ''' <param name="typConnection">The connection object.</param>
     ''' <returns>The default number of days of the working week (5 or 7).</returns>
     ''' <remarks></remarks>
-    Public Shared Function GetWorkingDays(ByVal typConnection As Connection.clsConnectionVars) As Integer
+    Public Shared Function GetWorkingDays(ByVal typConnection As clsConnectionVars) As Integer
         Try
-            Dim intDefaultWorkingDays As Integer = clsParamVar.GetValue(typConnection, "SYS_PREFERENCES", ReturnTypes.Description, "CN_NUM_WORKING_DAYS", ReturnTypes.DefaultValue, False, False)
+            Dim intDefaultWorkingDays As Integer = clsParamVar.GetValue(typConnection, "SYS_PREFERENCES", ReturnTypes.Description, "CN_NUM_WORKING_DAYS", ReturnTypes.Value, False, False)
 
             ' 0 means not set, so 5 is used. A stored 7 is returned as 7. An exception returns 0,
             ' the Integer default, not 5.

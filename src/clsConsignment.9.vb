@@ -2,12 +2,12 @@ Imports System.Data
 Imports System.Data.SqlClient
 Imports DBConnector.clsExtensions
 Imports ICS_Security.clsSecurityHelper
-Imports ManageParameters.clsParamVar
+Imports DBStructure.clsParamVar
 Imports CommonLibrary
 
 
 Partial Public Class clsConsignment
-    Inherits AdvancedTextBox.iGetDetails
+    Implements AdvancedTextBox.iGetDetails
 
 
 #Region " Calculate Delivery Date Variables "
@@ -246,7 +246,7 @@ Partial Public Class clsConsignment
             If typDebtor.Notes.Length > 0 Then
 
                 If clsSystemPreferences.GetSystemPreferences_ReturnYesNo(clsSystemPreferencesCode.Consignment_Debtor_Notes,
-                                                                  ManageParameters.ReturnTypes.SystemPreferenceID,
+                                                                  ManageParameters.ReturnTypes.ID,
                                                                   typConnection) = DBConnector.YesNoType.Yes Then
 
                     MessageBox.Show(typDebtor.Notes, "Debtor Notes", MessageBoxButtons.OK)
@@ -284,21 +284,21 @@ Partial Public Class clsConsignment
 
             Dim dtsData As DataSet
             Dim lDuplicateRefErrorID As Long = Val(GetValue(typConnection, "CONSIGNMENT_IMPORT_EXCEPTION_TYPE",
-                                                           ManageParameters.ReturnTypes.CodeField,
+                                                           ManageParameters.ReturnTypes.Code,
                                                            "DUPLICATE_REFERNCE_EXCEPTION",
                                                            ManageParameters.ReturnTypes.ID,
                                                            False,
                                                            False))
 
             Dim lDuplicateImportCustomerReference As Long = Val(GetValue(typConnection, "CONSIGNMENT_IMPORT_EXCEPTION_TYPE",
-                                                           ManageParameters.ReturnTypes.CodeField,
+                                                           ManageParameters.ReturnTypes.Code,
                                                            "DUPLICATE_CUSTOMER_REFERENCE_EXCEPTION",
                                                            ManageParameters.ReturnTypes.ID,
                                                            False,
                                                            False))
 
             Dim lBlankRefException As Long = Val(GetValue(typConnection, "CONSIGNMENT_IMPORT_EXCEPTION_TYPE",
-                                                           ManageParameters.ReturnTypes.CodeField,
+                                                           ManageParameters.ReturnTypes.Code,
                                                            "BLANK_CONSIGNMENT_REFERENCE",
                                                            ManageParameters.ReturnTypes.ID,
                                                            False,
@@ -314,7 +314,7 @@ Partial Public Class clsConsignment
             ' Only a non-empty result is read. An empty or failed query leaves every flag as it
             ' was.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_VALUE
+                Case DBConnector.TrueFalseErrorType.False
                     For Each dtrRow As DataRow In dtsData.Tables(0).Rows
                         Dim lExceptionTypeID As Long = Val(dtrRow("ConsignmentImportExceptionTypeID"))
 
@@ -354,8 +354,8 @@ Partial Public Class clsConsignment
 
             ' Only Delivered and ContainerReturnRequired consignments can be reversed; the empty
             ' case lets them through.
-            Select Case GetEnum(typConnection, "CONSIGN_OPER_STATUS", typConsignment.PhysicalStatusID, ManageParameters.ReturnTypes.EnumField, False)
-                Case e_ConsignOperStatus.Delivered, e_ConsignOperStatus.ContainerReturnRequired
+            Select Case GetEnum(typConnection, "CONSIGN_OPER_STATUS", typConsignment.PhysicalStatusID, ManageParameters.ReturnTypes.NumField1, False)
+                Case eConsignOperStatus.Delivered, eConsignOperStatus.ContainerReturnRequired
 
                 Case Else
                     typConnection.chlHandler.MLMsg_Handler("clsConsignment_1", vbExclamation)
@@ -370,17 +370,17 @@ Partial Public Class clsConsignment
             ' Reversal is refused while a manifest line still points at a planning row of this
             ' location type, because the transaction below deletes every such row for the
             ' consignment. An empty result (TRUE_VALUE) falls through to the reversal.
-            strSQL &= " AND TMS_ConsignmentPlanning.LocationReferenceTypeID = " & GetID(typConnection, "TRACKING_LOCATION", 2, ManageParameters.ReturnTypes.EnumField, False) & vbNewLine
+            strSQL &= " AND TMS_ConsignmentPlanning.LocationReferenceTypeID = " & GetID(typConnection, "TRACKING_LOCATION", 2, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
 
             dtsData = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_VALUE
+                Case DBConnector.TrueFalseErrorType.False
                     ' There are pending manifest records
                     typConnection.chlHandler.MLMsg_Handler("clsConsignment_2", vbExclamation)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.ERROR_VALUE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name,
                                                   typConnection.dbcConnector.GetErrorException(), vbCritical)
 
@@ -402,7 +402,7 @@ Partial Public Class clsConsignment
 
             ' Delete the NextPlanning record
             strSQL = "DELETE FROM TMS_ConsignmentPlanning WHERE ConsignmentID = " & lConsignmentID
-            strSQL &= " AND LocationReferenceTypeID  = " & GetID(typConnection, "TRACKING_LOCATION", 2, ManageParameters.ReturnTypes.EnumField, False) & vbNewLine
+            strSQL &= " AND LocationReferenceTypeID  = " & GetID(typConnection, "TRACKING_LOCATION", 2, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
             bResult = typConnection.dbcConnector.ExecTransaction(strSQL)
 
             If bResult Then
@@ -410,14 +410,14 @@ Partial Public Class clsConsignment
                 ' location type 3 at the delivery depot. Not split: only the newest
                 ' consignment-level row (CNItemLineID = 0) is reset.
                 If typConsignment._IsSplit Then
-                    strSQL = "UPDATE TMS_ConsignmentPlanning SET OutActualFlag = 0, StatusID = " & GetID(typConnection, "TRACKING_STATUS", 3, ManageParameters.ReturnTypes.EnumField, False) & vbNewLine
+                    strSQL = "UPDATE TMS_ConsignmentPlanning SET OutActualFlag = 0, StatusID = " & GetID(typConnection, "TRACKING_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
                     strSQL &= "FROM TMS_ConsignmentPlanning " & vbNewLine
                     strSQL &= "INNER JOIN ( " & vbNewLine
                     strSQL &= " " & vbTab & "SELECT TMS_CNItemLine.ID, (SELECT TOP 1 ID FROM TMS_ConsignmentPlanning  "
                     strSQL &= vbNewLine
                     strSQL &= vbTab & "WHERE ConsignmentID = TMS_ConsignmentLine.ConsignmentID AND CNItemLineID = TMS_CNItemLine.ID "
                     strSQL &= vbNewLine
-                    strSQL &= "   AND LocationReferenceTypeID = " & GetID(typConnection, "TRACKING_LOCATION", 3, ManageParameters.ReturnTypes.EnumField, False) & vbNewLine
+                    strSQL &= "   AND LocationReferenceTypeID = " & GetID(typConnection, "TRACKING_LOCATION", 3, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
                     strSQL &= vbTab & "AND LocationReferenceID = " & typConsignment.DeliveryDepotID & vbNewLine
                     strSQL &= vbTab & "ORDER BY ID DESC) AS PlanningID " & vbNewLine
                     strSQL &= vbTab & "FROM TMS_CNItemLine " & vbNewLine
@@ -425,13 +425,13 @@ Partial Public Class clsConsignment
                     strSQL &= vbTab & "WHERE TMS_ConsignmentLine.ConsignmentID = " & lConsignmentID & vbNewLine
                     strSQL &= ") AS Lines ON Lines.PlanningID = TMS_ConsignmentPlanning.ID " & vbNewLine
                 Else
-                    strSQL = "UPDATE TMS_ConsignmentPlanning SET OutActualFlag = 0, StatusID = " & GetID(typConnection, "TRACKING_STATUS", 3, ManageParameters.ReturnTypes.EnumField, False)
+                    strSQL = "UPDATE TMS_ConsignmentPlanning SET OutActualFlag = 0, StatusID = " & GetID(typConnection, "TRACKING_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False)
                     strSQL &= " FROM TMS_ConsignmentPlanning " & vbNewLine
                     strSQL &= "INNER JOIN ( "
                     strSQL &= vbTab & "SELECT TOP 1 ID AS PlanningID FROM TMS_ConsignmentPlanning  "
                     strSQL &= vbTab & "WHERE ConsignmentID = " & lConsignmentID
                     strSQL &= vbTab & "AND CNItemLineID = 0 "
-                    strSQL &= vbTab & "AND LocationReferenceTypeID =  " & GetID(typConnection, "TRACKING_LOCATION", 3, ManageParameters.ReturnTypes.EnumField, False)
+                    strSQL &= vbTab & "AND LocationReferenceTypeID =  " & GetID(typConnection, "TRACKING_LOCATION", 3, ManageParameters.ReturnTypes.NumField1, False)
                     strSQL &= vbTab & "AND LocationReferenceID = " & typConsignment.DeliveryDepotID
                     strSQL &= vbTab & "ORDER BY ID DESC  "
                     strSQL &= ") AS Lines ON Lines.PlanningID = TMS_ConsignmentPlanning.ID "
@@ -442,13 +442,13 @@ Partial Public Class clsConsignment
             If bResult Then
                 ' Two statements run in one batch. The customer order moves to status 9 only while
                 ' it is at status 7, and any other status is left unchanged.
-                strSQL = "UPDATE TMS_Consignment SET PhysicalStatusID= " & GetID(typConnection, "CONSIGN_OPER_STATUS", 4, ManageParameters.ReturnTypes.EnumField, False)
+                strSQL = "UPDATE TMS_Consignment SET PhysicalStatusID= " & GetID(typConnection, "CONSIGN_OPER_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
                 strSQL &= " WHERE TMS_Consignment.ID = " & lConsignmentID & vbNewLine
-                strSQL &= " UPDATE CustomerOrder SET OperationalStatusID = " & GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 9, ManageParameters.ReturnTypes.EnumField, False)
+                strSQL &= " UPDATE CustomerOrder SET OperationalStatusID = " & GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 9, ManageParameters.ReturnTypes.NumField1, False)
                 strSQL &= " FROM CustomerOrder "
                 strSQL &= " INNER JOIN TMS_Consignment ON TMS_Consignment.CustomerOrderID = CustomerOrder.ID "
                 strSQL &= " WHERE TMS_Consignment.ID = " & lConsignmentID
-                strSQL &= " AND CustomerOrder.OperationalStatusID = " & GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 7, ManageParameters.ReturnTypes.EnumField, False)
+                strSQL &= " AND CustomerOrder.OperationalStatusID = " & GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 7, ManageParameters.ReturnTypes.NumField1, False)
                 bResult = typConnection.dbcConnector.ExecTransaction(strSQL)
             End If
 
@@ -506,7 +506,7 @@ Partial Public Class clsConsignment
                 strSQL &= " WHERE TMS_Consignment.ID = " & lConsignmentID
                 Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
-                If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.FALSE_VALUE Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.False Then
                     strSQL = "UPDATE TMS_Consignment SET TMS_Consignment.DeliveryDepotID = " & lManifestToDepotID & " WHERE ID = " & lConsignmentID
                     bResult = typConnection.dbcConnector.ExecSQL(strSQL)
                     ' Later checks and the auto delivery test use the new depot. If the update
@@ -555,7 +555,7 @@ Partial Public Class clsConsignment
                             End If
 
                             If bIsAllItemsAtLocation Then
-                                Select Case GetEnum(typConnection, "CONSIGN_OPER_STATUS", lConPhysicalStatusID, ManageParameters.ReturnTypes.EnumField, False)
+                                Select Case GetEnum(typConnection, "CONSIGN_OPER_STATUS", lConPhysicalStatusID, ManageParameters.ReturnTypes.NumField1, False)
                                     ' Already Delivered or ContainerReturnRequired: the status is
                                     ' left alone and bResultConStatus stays False, so no lock
                                     ' check is made.
@@ -641,14 +641,14 @@ Partial Public Class clsConsignment
                 'Check if all items are at destination
                 If clsCNItemLine.CheckAllItemsAtLocation(lConsignmentID,
                                                             e_LocationReferenceType.Destination, lDeliveryDepotID, typConnection) Then
-                    eCurrStatusEnum = GetEnum(typConnection, "CONSIGN_OPER_STATUS", lConPhysicalStatusID, ManageParameters.ReturnTypes.EnumField, False)
+                    eCurrStatusEnum = GetEnum(typConnection, "CONSIGN_OPER_STATUS", lConPhysicalStatusID, ManageParameters.ReturnTypes.NumField1, False)
                     If eCurrStatusEnum <> eConsignOperStatus.Delivered AndAlso
                           eCurrStatusEnum <> eConsignOperStatus.ContainerReturnRequired Then
                         bResult = UpdateConsigmmentStatus(lConsignmentID, eConsignOperStatus.Delivered, typConnection, eConsignFinStatus.NoChange, True, False, Nothing)
                     End If
                 End If
             Else
-                eCurrStatusEnum = GetEnum(typConnection, "CONSIGN_OPER_STATUS", lConPhysicalStatusID, ManageParameters.ReturnTypes.EnumField, False)
+                eCurrStatusEnum = GetEnum(typConnection, "CONSIGN_OPER_STATUS", lConPhysicalStatusID, ManageParameters.ReturnTypes.NumField1, False)
                 If eCurrStatusEnum <> eConsignOperStatus.Delivered AndAlso
                            eCurrStatusEnum <> eConsignOperStatus.ContainerReturnRequired Then
 
@@ -666,9 +666,9 @@ Partial Public Class clsConsignment
 #End Region
 
     ''' <summary>
-    ''' Uses the first JOB_REFERENCE_MAPPING entry for this debtor (NumField1) whose Name matches
+    ''' Uses the first JOB_REFERENCE_MAPPING entry for this debtor (NumField1) whose Code matches
     ''' the job reference, and takes its NumField2 as the transport mode. With no match,
-    ''' lTransportModeID is used. Example: debtor 12, job reference 500, mapping Name 500 with
+    ''' lTransportModeID is used. Example: debtor 12, job reference 500, mapping Code 500 with
     ''' NumField2 3 gives mode 3. Returns False only when an exception is caught.
     ''' </summary>
     Public Shared Function SetTransportMode(ByRef typConsignment As cls_TMS_Consignment,
@@ -678,7 +678,7 @@ Partial Public Class clsConsignment
             Dim lJaggaerReference As Long = typConsignment.Job_Reference
             Dim typM3Mapper As ManageParameters.cls_Param = GetParamList_Condition(typConnection, "JOB_REFERENCE_MAPPING",
                                "NumField1 = " & typConsignment.DebtorID _
-                                ).Where(Function(a) a.Name = lJaggaerReference).FirstOrDefault
+                                ).Where(Function(a) a.Code = lJaggaerReference).FirstOrDefault
             If typM3Mapper Is Nothing Then
                 PopulateTransportMode(typConsignment, lTransportModeID, typConnection)
             Else

@@ -344,15 +344,15 @@ Partial Public Class clsConsignment
 
         Try
             Dim sSQL As String = ""
-            Dim bUseCommonNumber As Boolean = clsClientPreferences.GetClientPrefDefaultID("CONS_USE_COMMON_NUMBER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.eRecordID)
-            Dim bUseSubcontractorNumber As Boolean = clsClientPreferences.GetClientPrefDefaultID("CONS_USE_SUBCONTRACTOR_NUMBER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.eRecordID)
+            Dim bUseCommonNumber As Boolean = clsClientPreferences.GetClientPrefDefaultID("CONS_USE_COMMON_NUMBER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)
+            Dim bUseSubcontractorNumber As Boolean = clsClientPreferences.GetClientPrefDefaultID("CONS_USE_SUBCONTRACTOR_NUMBER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)
 
             ' The pre-delivery flag is set on the object before any transaction begins.
             Dim bUsePreDelivConsign As Boolean = clsClientPreferences.GetClientPrefDefaultID("USE_CONSIGN_PRE_DELIV", typConnection) = clsYesNoVar.Yes(typConnection)
 
             With typConsignment
                 typConsignment._PhysicalStatusValue = clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", _
-                     typConsignment.PhysicalStatusID, ManageParameters.ReturnTypes.eID_Based, False)
+                     typConsignment.PhysicalStatusID, ManageParameters.ReturnTypes.NumField1, False)
 
                 If bUsePreDelivConsign Then
                     Call SetConsignmentPreDeliveryFlag(typConsignment, typConnection)
@@ -456,7 +456,7 @@ Partial Public Class clsConsignment
                 ' Nothing for a Long is 0, so 0 means no container. The container is linked only
                 ' for status enum 2, the value the text step below holds as lOnVehicleStatusID.
                 If bResult And ._ContainerID <> Nothing Then
-                    If (.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 2, ManageParameters.ReturnTypes.eID_Based, False)) Then
+                    If (.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False)) Then
                         ' Update the Container Record
                         bResult = clsTMS_Container.UpdateConsignmentToContainer(._ContainerID, .ID, typConnection)
                     End If
@@ -480,10 +480,10 @@ Partial Public Class clsConsignment
                 If bResult Then
 
                     Dim lPickupManifestStatusID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", _
-                        0, ManageParameters.ReturnTypes.eID_Based, False)
+                        0, ManageParameters.ReturnTypes.NumField1, False)
 
                     Dim lOnVehicleStatusID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", _
-                        2, ManageParameters.ReturnTypes.eID_Based, False)
+                        2, ManageParameters.ReturnTypes.NumField1, False)
 
                     ' The first text is gated on AutoPickup and sent for status enum 0 or enum 2.
                     ' The second is gated on AutoDelivery and sent only for enum 2. A consignment
@@ -524,12 +524,12 @@ Partial Public Class clsConsignment
                     End If
                 End If
 
-                Dim bSplitConsignment As Boolean = clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.eRecordID, typConsignment.FreightTypeID, ManageParameters.ReturnTypes.eFlagNameShort, False)
+                Dim bSplitConsignment As Boolean = clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.ID, typConsignment.FreightTypeID, ManageParameters.ReturnTypes.FlagField1, False)
 
                 ' Splitting runs when full item tracking is Yes in the manifest defaults or the
                 ' freight type carries its flag. It never runs for status enum -2. It comes after
                 ' this method's own commit, so it is not part of that transaction.
-                If bResult AndAlso ((Val(_typManifestDefaults(typConnection).GetValue("FULL_ITEM_TRACKING", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.eRecordID)) Or bSplitConsignment) AndAlso typConsignment.PhysicalStatusID <> clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", -2, ManageParameters.ReturnTypes.eID_Based, False) Then
+                If bResult AndAlso ((Val(_typManifestDefaults(typConnection).GetValue("FULL_ITEM_TRACKING", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Or bSplitConsignment) AndAlso typConsignment.PhysicalStatusID <> clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", -2, ManageParameters.ReturnTypes.NumField1, False) Then
 
                     Call clsConsignmentPlanning.SplitConsignment(typConsignment.ID, bUseTransaction, typConnection, False, typConsignment)
 
@@ -589,7 +589,7 @@ Partial Public Class clsConsignment
                         ' 3 of TRACKING_LOCATION. The ExecSQL result is not checked.
                         sSQL = "UPDATE TMS_ConsignmentPlanning " & _
                                 "SET LocationReferenceID = " & typBarcodeScanLog.DepotID & ", " & _
-                                "LocationReferenceTypeID = " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 3, ManageParameters.ReturnTypes.eID_Based, False) & " " & _
+                                "LocationReferenceTypeID = " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 3, ManageParameters.ReturnTypes.NumField1, False) & " " & _
                                 "WHERE ID = " & lPlanningID
                         typConnection.dbcConnector.ExecSQL(sSQL)
                     End If

@@ -43,13 +43,13 @@ Public Class clsConsignmentBarcode
                     Dim serviceCode As String = "8" 'we can only send parcel post so ..
                     Dim eVer As String = ""
                     Dim structureID As String = "91"
-                    Dim merchantLocation As String = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_MERCHANT_LOCATION", "NumField2 = " & typConsignment.SubcontractorID & " AND NumField1 = " & typConsignment.PickupDepotID, 15)
+                    Dim merchantLocation As String = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_MERCHANT_LOCATION", "NumField2 = " & typConsignment.SubcontractorID & " AND NumField1 = " & typConsignment.PickupDepotID, ManageParameters.ReturnTypes.TextField1)
                     ' PadLeft only adds zeros. A consignment number longer than 7 digits is kept
                     ' whole and lengthens the barcode.
                     Dim consignmentNumber As String = typConsignment.Consignment_Number.ToString.PadLeft(7, "0"c)
                     Dim itemNumber As String = typCNItemLine.ItemNo.ToString.PadLeft(2, "0"c)
-                    Dim productTypeID = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_SERVICE_CODE", ManageParameters.ReturnTypes.PrimaryKeyID, typConsignment._SubContractor.ServiceCodeID, 18, False, False).PadLeft(5, "0"c)
-                    Dim customerReference = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_SERVICE_CODE", ManageParameters.ReturnTypes.PrimaryKeyID, typConsignment._SubContractor.ServiceCodeID, 16, False, False).PadLeft(2, "0"c)
+                    Dim productTypeID = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_SERVICE_CODE", ManageParameters.ReturnTypes.ID, typConsignment._SubContractor.ServiceCodeID, 18, False, False).PadLeft(5, "0"c)
+                    Dim customerReference = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_SERVICE_CODE", ManageParameters.ReturnTypes.ID, typConsignment._SubContractor.ServiceCodeID, 16, False, False).PadLeft(2, "0"c)
                     Dim eValue = "0"
 
                     Dim checkdigit As String = GetSSCCCheckDigit(ReplaceAlpha(merchantLocation & consignmentNumber & itemNumber & productTypeID & customerReference & eValue, typConnection), typConnection)
@@ -93,7 +93,7 @@ Public Class clsConsignmentBarcode
 
                     Dim formatCode As String = "T"
                     Dim strDPC = typConsignment.ReceiverAddress.Postcode.PadLeft(4, "0"c)
-                    Dim sProductCode = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_SERVICE_CODE", ManageParameters.ReturnTypes.PrimaryKeyID, typConsignment._SubContractor.ServiceCodeID, 16, False, False).PadLeft(2, "0"c)
+                    Dim sProductCode = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_SERVICE_CODE", ManageParameters.ReturnTypes.ID, typConsignment._SubContractor.ServiceCodeID, 16, False, False).PadLeft(2, "0"c)
                     ' Customer ID is padded on the right with zeros, while the consignment and
                     ' item numbers are padded on the left.
                     Dim sCustID = typConsignment._SubContractor._CustomerIdentifier.PadRight(4, "0"c)
@@ -213,7 +213,7 @@ Public Class clsConsignmentBarcode
             ' while the loop walks the string. Lower-case letters fall to Case Else, which is why
             ' callers upper-case first.
             For iChar As Integer = 0 To ReplaceNonAlphaNumericChars.Length - 1
-                Select Case Asc(ReplaceNonAlphaNumericChars(iChar)) '<character>
+                Select Case Asc(ReplaceNonAlphaNumericChars.Chars(iChar)) '<character>
                     'alphanumeric
                     Case Asc("0") To Asc("9")       '<number>
                     Case Asc("A") To Asc("Z")       '<Letter>
@@ -247,7 +247,7 @@ Public Class clsConsignmentBarcode
                     Case Else
                         ' Replaces every occurrence of this character at once, not just this
                         ' position.
-                        ReplaceNonAlphaNumericChars = ReplaceNonAlphaNumericChars.Replace(ReplaceNonAlphaNumericChars(iChar), "*")
+                        ReplaceNonAlphaNumericChars = ReplaceNonAlphaNumericChars.Replace(ReplaceNonAlphaNumericChars.Chars(iChar), "*")
                 End Select
             Next
         Catch excError As Exception

@@ -128,7 +128,7 @@ Public Class clsConsignmentLabel
             If _typConsignmentDefaultVar Is Nothing Then
                 _typConsignmentDefaultVar = New clsDefaultValueVar(typConnection, "CONSIGNMENT")
 
-                If Val(_typConsignmentDefaultVar.GetValue("CN_LABEL_BARCODE_ITEMS", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ReturnValue)) Then
+                If Val(_typConsignmentDefaultVar.GetValue("CN_LABEL_BARCODE_ITEMS", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                     _bPrintItemBarcodes = True
                 End If
             End If
@@ -142,10 +142,10 @@ Public Class clsConsignmentLabel
                 dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                    Case clsDatasetHasData.EnumDatasetHasData.ERROR_Occurred, clsDatasetHasData.EnumDatasetHasData.No_Rows
+                    Case DBConnector.TrueFalseErrorType.Error, DBConnector.TrueFalseErrorType.True
                         GetItemLabels(lConsignmentID, sPrintURLs, hstPrintImages, typConnection, lNumberOfLabels)
 
-                    Case clsDatasetHasData.EnumDatasetHasData.Has_Rows
+                    Case DBConnector.TrueFalseErrorType.False
                         GetSplitItemLabels(lConsignmentID, sPrintURLs, hstPrintImages, typConnection, lNumberOfLabels)
                 End Select
 
@@ -461,16 +461,16 @@ Public Class clsConsignmentLabel
             If typConsignment.DebtorID > 0 Then
                 Dim typDebtor As cls_Debtor = clsDebtor.GetDebtor(typConsignment.DebtorID, typConnection, True, False)
                 Dim sPrintedLabelCode As String
-                sPrintedLabelCode = clsParamVar.GetValue(typConnection, "LABEL_BARCODE_FORMAT", ManageParameters.ReturnTypes.ReturnValue, typDebtor.ConsignBarcodeFmtID, _
-                                                         ManageParameters.ReturnTypes.DefaultValue, False, False)
+                sPrintedLabelCode = clsParamVar.GetValue(typConnection, "LABEL_BARCODE_FORMAT", ManageParameters.ReturnTypes.ID, typDebtor.ConsignBarcodeFmtID, _
+                                                         ManageParameters.ReturnTypes.Code, False, False)
 
                 If sPrintedLabelCode.Trim <> "" Then
                     sLabelCode = sPrintedLabelCode
                 End If
             End If
             ' get the general replacement info
-            sBarcodeString = clsParamVar.GetValue(typConnection, "LABEL_BARCODE_FORMAT", ManageParameters.ReturnTypes.DefaultValue, _
-                                                       sLabelCode, ManageParameters.ReturnTypes.AllInfo, False, False)
+            sBarcodeString = clsParamVar.GetValue(typConnection, "LABEL_BARCODE_FORMAT", ManageParameters.ReturnTypes.Code, _
+                                                       sLabelCode, ManageParameters.ReturnTypes.Value, False, False)
 
             ' Only consignment-level tokens are replaced here; item tokens stay for the item
             ' overloads to fill.

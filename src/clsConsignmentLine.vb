@@ -68,7 +68,7 @@ Public Class clsConsignmentLine
 
             ' When the client preference CN_RETAIN_CHILDREN_TRACKING is the Yes value,
             ' consolidated children keep their tracking instead of having it cleared below.
-            blnRetain = clsClientPreferences.GetClientPrefDefaultID("CN_RETAIN_CHILDREN_TRACKING", typConnection) = clsYesNoVar.GetValue(typConnection, YesNoType.YesOC)
+            blnRetain = clsClientPreferences.GetClientPrefDefaultID("CN_RETAIN_CHILDREN_TRACKING", typConnection) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes)
 
             ' Run before any line is saved, so it reflects item lines that existed before this
             ' call. Its result also supplies the item line ID for the destination record.
@@ -79,7 +79,7 @@ Public Class clsConsignmentLine
             ' below.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsExists)
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                             typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
@@ -179,7 +179,7 @@ Public Class clsConsignmentLine
 
             ' Consolidated children lose all planning and manifest rows and skip every tracking
             ' step below, unless the client preference keeps them.
-            If blnRetain = False AndAlso typConsignment.IsConsolidatedChild = YesNoType.YesOC Then
+            If blnRetain = False AndAlso typConsignment.IsConsolidatedChild = YesNoType.Yes Then
                 sSQL = "DELETE FROM " & "TMS_ConsignmentPlanning" & " WHERE ConsignmentID = " & typConsignment.ID
                 sSQL &= "DELETE FROM " & "TMS_ManifestLine" & " WHERE ConsignmentID = " & typConsignment.ID
                 blnSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
@@ -353,7 +353,7 @@ Public Class clsConsignmentLine
                     ' Confirmed has its arrival bay rows re-pointed to the current pickup depot.
                     ' And evaluates GetID every time.
                     If typConsignment.AutoPickup = 1 _
-                        And typConsignment.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", clsConsignment.eStatusType.Confirmed) Then
+                        And typConsignment.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed) Then
                         sSQL = GetSQL_UpdateDepotRecord(typConsignment, typConnection)
                         blnSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
                         If blnSuccess = False Then
@@ -405,7 +405,7 @@ Public Class clsConsignmentLine
             With PopulatePlanningRecord
 
                 .ConsignmentID = typConsignment.ID
-                .InActualFlag = YesNoType.YesOC
+                .InActualFlag = YesNoType.Yes
 
                 If typConsignment.AutoPickup = 1 Then
                     .LocationReferenceTypeID = clsData.EnteredLocationID
@@ -472,7 +472,7 @@ Public Class clsConsignmentLine
 
             Select Case errValue
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                             typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' On a query error a LogCriticalError call is returned instead of an empty
@@ -704,7 +704,7 @@ Public Class clsConsignmentLine
                 If typConsignment.ID = 0 Then
                     ._SQL_ConsignmentID = "@ConsignmentID"
                 End If
-                .InActualFlag = YesNoType.YesOC
+                .InActualFlag = YesNoType.Yes
 
                 .LocationReferenceTypeID = clsData.DepotLocationID
                 .LocationReferenceID = typConsignment.PickupDepotID
@@ -743,7 +743,7 @@ Public Class clsConsignmentLine
 
                 ' Runs after either branch of the IF.
                 sSQL &= " UPDATE TMS_ConsignmentPlanning SET "
-                sSQL &= "  OutActualFlag = " & YesNoType.YesOC
+                sSQL &= "  OutActualFlag = " & YesNoType.Yes
                 sSQL &= ", OutProposedFlag = 0 "
                 sSQL &= ", StatusID = " & clsData.CompletedStatusID & vbNewLine
                 sSQL &= " WHERE  "
@@ -825,7 +825,7 @@ Public Class clsConsignmentLine
             sSQL &= ", 0 AS InProposedFlag "
             sSQL &= ", 0 AS OutProposedFlag "
 
-            sSQL &= ", " & YesNoType.YesOC & " AS InActualFlag "
+            sSQL &= ", " & YesNoType.Yes & " AS InActualFlag "
             sSQL &= ", 0 AS OutActualFlag "
 
             ' GetDate() stamps server time, unlike Today in GetSQL_CreateTrackingRecord.
@@ -863,7 +863,7 @@ Public Class clsConsignmentLine
             ' Every non-destination row in the same scope is marked out and completed once the
             ' destination row exists.
             sSQL &= " UPDATE TMS_ConsignmentPlanning SET "
-            sSQL &= "  OutActualFlag = " & YesNoType.YesOC
+            sSQL &= "  OutActualFlag = " & YesNoType.Yes
             sSQL &= ", OutProposedFlag = 0 "
             sSQL &= ", StatusID = " & clsData.CompletedStatusID
             sSQL &= " WHERE ConsignmentID = " & typConsignment.ID
@@ -1146,7 +1146,7 @@ Public Class clsConsignmentLine
             sSQL = GetSQL_TMS_ConsignmentLine(" WHERE ConsignmentID = " & typTMS_Consignment.ID, typConnection, eTableType)
 
             dsLines = typConnection.dbcConnector.GetDataSet(sSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dsLines) = TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsLines) = TrueFalseErrorType.Error Then
                 dsLines = InitialiseConsignmentLinesDataset(typConnection)
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                      typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -1189,7 +1189,7 @@ Public Class clsConsignmentLine
             dsCheck = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCheck)
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' Clears the stored error so it does not carry into later calls.
@@ -1231,12 +1231,12 @@ Public Class clsConsignmentLine
             sSQL = "SELECT ID FROM TMS_ConsignmentPlanning WHERE ConsignmentID = " & lConsignmentID
             sSQL &= " AND LocationReferenceID = " & lDestinationDepotID
             sSQL &= " AND LocationReferenceTypeID = " & clsData.DepotLocationID
-            sSQL &= " AND InActualFlag = " & YesNoType.YesOC
+            sSQL &= " AND InActualFlag = " & YesNoType.Yes
 
             dsCheck = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCheck)
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
@@ -1267,12 +1267,12 @@ Public Class clsConsignmentLine
             sSQL = "SELECT TMS_Manifest.ManifestNumber FROM TMS_ManifestLine "
             sSQL &= " LEFT JOIN TMS_Manifest ON TMS_Manifest.ID = TMS_ManifestLine.ManifestID"
             sSQL &= " WHERE TMS_ManifestLine.ConsignmentID = " & lConsignmentID
-            sSQL &= " AND TMS_ManifestLine.ManifestType = " & ManifestType.LocalDelivery
+            sSQL &= " AND TMS_ManifestLine.ManifestType = " & e_ManifestType.Delivery
 
             dsManifest = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsManifest)
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
@@ -1314,7 +1314,7 @@ Public Class clsConsignmentLine
 
             dsTotal = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTotal)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
@@ -1388,7 +1388,7 @@ Public Class clsConsignmentLine
 
             dsTotal = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTotal)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
@@ -1433,7 +1433,7 @@ Public Class clsConsignmentLine
             With typConnection.dbcConnector
 
                 dsLines = typConnection.dbcConnector.GetDataSet(sSQL)
-                If .DatasetIsEmpty(dsLines) = TrueFalseErrorType.Err Then
+                If .DatasetIsEmpty(dsLines) = TrueFalseErrorType.Error Then
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Else
@@ -1457,7 +1457,7 @@ Public Class clsConsignmentLine
 
                             Select Case errValue
 
-                                Case TrueFalseErrorType.Err
+                                Case TrueFalseErrorType.Error
                                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                             typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 

@@ -350,7 +350,7 @@ Public Class clsConsignmentNumber
             sSql &= " FROM [TMS_CNRegister] as [CnNumber]"
 
             ' For an ID based select use the ID to get the code and description
-            If eSearch = AdvancedTextBox.eSearchField.Identity Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 ' An ID search ignores both search limiters.
                 sSql &= " WHERE [CnNumber].[ID] = " & lID
             Else
@@ -382,9 +382,9 @@ Public Class clsConsignmentNumber
                 Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException())
                     Return False
-                Case DBConnector.TrueFalseErrorType.EmptyDataSet
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.NoError
+                Case DBConnector.TrueFalseErrorType.False
                     ' More than one match, such as the same number under two senders, counts as
                     ' not found rather than picking one.
                     If dtsDataSet.Tables(0).Rows.Count > 1 Then

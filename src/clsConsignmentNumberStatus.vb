@@ -27,16 +27,16 @@ Public Class clsConsignmentNumberStatus
             ' including Available, is "1".
             Select Case eStatus
                 Case eConsignmentNumberStatus.Used
-                    ID = CLng(typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.sptCode, CStr(2), ManageParameters.SearchParam_SortByTypes.sbtID))
+                    ID = CLng(typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(2), ManageParameters.SearchParam_SortByTypes.ID))
                     ' The same lookup sorted by description returns the description text instead
                     ' of the ID.
-                    Description = typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.sptCode, CStr(2), ManageParameters.SearchParam_SortByTypes.sbtDescription)
+                    Description = typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(2), ManageParameters.SearchParam_SortByTypes.Description)
                 Case eConsignmentNumberStatus.Cancelled
-                    ID = CLng(typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.sptCode, CStr(3), ManageParameters.SearchParam_SortByTypes.sbtID))
-                    Description = typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.sptCode, CStr(3), ManageParameters.SearchParam_SortByTypes.sbtDescription)
+                    ID = CLng(typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(3), ManageParameters.SearchParam_SortByTypes.ID))
+                    Description = typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(3), ManageParameters.SearchParam_SortByTypes.Description)
                 Case Else
-                    ID = CLng(typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.sptCode, CStr(1), ManageParameters.SearchParam_SortByTypes.sbtID))
-                    Description = typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.sptCode, CStr(1), ManageParameters.SearchParam_SortByTypes.sbtDescription)
+                    ID = CLng(typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.ID))
+                    Description = typConnection.prmParameters.GetParamID("CONSIGNMENT_NUMBER_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.Description)
             End Select
         End Sub
 

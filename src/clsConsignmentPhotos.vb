@@ -20,11 +20,11 @@ Public Class clsConsignmentPhotos
 
             ' An empty result and an error both give an empty list; only the error is reported.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.Is_False
+                Case DBConnector.TrueFalseErrorType.False
                     glConsignmentEpod = Populate_TMS_ConsignmentPhotos(dtsDataset, typConnection)
-                Case DBConnector.TrueFalseErrorType.Is_True
+                Case DBConnector.TrueFalseErrorType.True
                     'do nothing
             End Select
 
@@ -38,11 +38,11 @@ Public Class clsConsignmentPhotos
         Dim glConsignmentEpod As New List(Of cls_TMS_ConsignmentPhotos)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     typConnection.dbcConnector.ClearErrorException()
 
-                Case DBConnector.TrueFalseErrorType.Is_False
+                Case DBConnector.TrueFalseErrorType.False
 
                     For Each Dtr As DataRow In dtsDataset.Tables(0).Rows
                         Dim typConsignmentEpod As New cls_TMS_ConsignmentPhotos
@@ -62,7 +62,7 @@ Public Class clsConsignmentPhotos
                         glConsignmentEpod.Add(typConsignmentEpod)
                     Next
 
-                Case DBConnector.TrueFalseErrorType.Is_True
+                Case DBConnector.TrueFalseErrorType.True
                     'Do Nothing
             End Select
         Catch Ex As Exception
@@ -122,11 +122,11 @@ Public Class clsConsignmentPhotos
         With typConnection.dbcConnector
             dtsRecords = .GetDataSet(sSQL)
             Select Case .DatasetIsEmpty(dtsRecords)
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                     Return sDirectoryPath
 
-                Case DBConnector.TrueFalseErrorType.Is_False
+                Case DBConnector.TrueFalseErrorType.False
                     sDirectoryPath = dtsRecords.Tables(0).Rows(0)("DirectoryPath").ToString
                     ' This forces exactly one trailing backslash, e.g. "D:\Photos\\" becomes
                     ' "D:\Photos\", so file names can be appended directly.
@@ -173,9 +173,9 @@ Public Class clsConsignmentPhotos
 
             dsDataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataSet)
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     Return
-                Case DBConnector.TrueFalseErrorType.Is_True
+                Case DBConnector.TrueFalseErrorType.True
                     Return
             End Select
 

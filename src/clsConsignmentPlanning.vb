@@ -525,7 +525,7 @@ Public Class clsConsignmentPlanning
             End Select
 
             'Check if the freight type uses container tracking
-            If clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.r_intNumField1, typConsignment.FreightTypeID, ManageParameters.ReturnTypes.r_blnFlag1, False) Then
+            If clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.ID, typConsignment.FreightTypeID, ManageParameters.ReturnTypes.FlagField1, False) Then
                 bContainerTracking = True
                 If typConsignment IsNot Nothing Then
                     lstContainers = typConsignment.ContainerLines
@@ -676,7 +676,7 @@ Public Class clsConsignmentPlanning
                     If bConsBasedGenerateBarcode = True Then
                         clsConsignment.PopulateSubcontractor(typConsignment, typConnection)
                         Dim customerOrder As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrder(typConsignment.CustomerOrderID, typConnection, True)
-                        typConsignment._SubContractor._CustomerIdentifier = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_CHARGE_ACCOUNTS", ManageParameters.ReturnTypes.r_intNumField1, customerOrder.SubcontractorChargeAccountID, ReturnTypes.r_strField1, False, False)
+                        typConsignment._SubContractor._CustomerIdentifier = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_CHARGE_ACCOUNTS", ManageParameters.ReturnTypes.ID, customerOrder.SubcontractorChargeAccountID, ReturnTypes.Description, False, False)
 
                         typNewLine.Barcode = clsConsignmentBarcode.GenerateBarcode(typConsignment, typNewLine, iItemNo, typConnection, enumBarcodeFormat, typNewLine.ArticleNumber, typNewLine.Barcode2D)
                     Else
@@ -1120,7 +1120,7 @@ Public Class clsConsignmentPlanning
             sSQL &= " FROM TMS_ConsignmentPlanning " & vbNewLine
             sSQL &= " INNER JOIN TMS_Consignment ON TMS_Consignment.ID = TMS_ConsignmentPlanning.ConsignmentID " & vbNewLine
             sSQL &= " WHERE TMS_ConsignmentPlanning.ConsignmentID = " & lConsignmentID & vbNewLine
-            sSQL &= " AND TMS_ConsignmentPlanning.LocationReferenceTypeID = " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", eLocRefType, ManageParameters.ReturnTypes.r_intEnumValue, False) & vbNewLine
+            sSQL &= " AND TMS_ConsignmentPlanning.LocationReferenceTypeID = " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", eLocRefType, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
             sSQL &= " AND ((TMS_ConsignmentPlanning.InActualFlag = 1 OR TMS_ConsignmentPlanning.InProposedFlag = 1) "
             sSQL &= "  AND TMS_ConsignmentPlanning.OutActualFlag = 0 AND TMS_ConsignmentPlanning.OutProposedflag = 0) "
             dtvPlanning = typConnection.dbcConnector.GetDataView(sSQL)

@@ -3,7 +3,7 @@ Imports CentralHandlerLibrary.Handler
 Imports DBConnector.clsExtendedSqlConnection
 Imports CommonLibrary
 Imports ICS_Security.ICS_Security
-Imports ManageParameters.clsParamVar
+Imports DBStructure.clsParamVar
 
 
 ''' <summary>
@@ -203,7 +203,7 @@ Public Class clsConsignmentPrint
             ' Loads the consignment a second time, only for its FreightTypeID.
             lFreightTypeID = clsConsignment.GetConsignment(lConsignmentID, typConnection).FreightTypeID
             ' Turns the freight type ID into its description, looked up by primary key.
-            sFreightType = clsParamVar.GetValue(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.TypeDescription, lFreightTypeID, ManageParameters.ReturnTypes.TypePriKey)
+            sFreightType = clsParamVar.GetValue(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.ID, lFreightTypeID, ManageParameters.ReturnTypes.ID)
 
             sPrintingFormat = Replace(sPrintingFormat, "%FreightType%", _
                         sFreightType, , , CompareMethod.Text)
@@ -394,7 +394,7 @@ Public Class clsConsignmentPrint
             Dim sPrintBooking As String = defaultValue.GetValue("PRINT_ONLINE_PICKUP_REQUEST", clsDefaultValueVar.EnumReturnValue.DefaultValue)
             ' Both sides go through Val, so this is a numeric comparison. Text that does not start
             ' with a number counts as 0.
-            If Val(sPrintBooking) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.TypeDescription)) Then
+            If Val(sPrintBooking) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 sFormatKey = "Online_Pickup_Request"
             Else
                 sFormatKey = "TMS_Consignment"

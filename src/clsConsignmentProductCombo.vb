@@ -141,10 +141,10 @@ Public Class clsConsignmentProductCombo
             End If
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Is_False
+                Case DBConnector.TrueFalseErrorType.False
                     glStaff.Clear()
                     For i As Integer = 0 To dsData.Tables(0).Rows.Count - 1
                         ' Rows with ID 0 are skipped.
@@ -153,7 +153,7 @@ Public Class clsConsignmentProductCombo
                             glStaff.Add(typNewStaffCombo)
                         End If
                     Next
-                Case DBConnector.TrueFalseErrorType.Is_True
+                Case DBConnector.TrueFalseErrorType.True
             End Select
             Return True
         Catch ex As Exception

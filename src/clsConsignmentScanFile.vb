@@ -15,7 +15,7 @@ Public Class clsConsignmentScanFile
 
    ' check the dataset has info
    Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-    Case TrueFalseErrorType.FALSE
+    Case TrueFalseErrorType.False
      ' dataset has data
      With dtsDataset.Tables(0).Rows(lRow)
 
@@ -30,7 +30,7 @@ Public Class clsConsignmentScanFile
       End If
 
      End With
-    Case TrueFalseErrorType.ERR
+    Case TrueFalseErrorType.Error
      typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
     Case Else
      ' do nothing, dataset is empty

@@ -133,12 +133,12 @@ Public Class clsConsignmentTemplate
             ' A non-empty result means the code is taken. A query error goes to the handler and
             ' returns False, the same result as no match.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -1040,10 +1040,10 @@ Public Class clsConsignmentTemplate
             dstDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True
-                Case TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     sConsignmentNumber = dstDataset.Tables(0).Rows(0).Item("Consignment_Number").ToString
             End Select
 
@@ -1094,11 +1094,11 @@ Public Class clsConsignmentTemplate
 
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(Rds)
-                Case TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.True
                     Exit Try
-                Case TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.False
                     ' The row must be copied first, because the address, line and charge lookups
                     ' below use SenderAddressID, ReceiverAddressID and ID from it.
                     Populate_TMS_Consignment(Rds, typConsignment, typConnection)

@@ -564,7 +564,7 @@ skilets:
 							typCNItmLine.ItemNo = lLastKnownParentItemNumber
 							typCNItmLine.Barcode = clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(typParentCon, typCNItmLine.ItemNo, typCNItmLine.ConsignmentLineID, typConnection)
 							typCNItmLine._TrackingLocationID = typChildCon.DeliveryDepotID
-							typCNItmLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocationType.Depot, ManageParameters.ReturnTypes.Code)
+							typCNItmLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.Code)
 						End If
 
 					Next
@@ -590,7 +590,7 @@ skilets:
 							'barcode
 							typCNItmLine.Barcode = clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(typParentCon, typCNItmLine.ItemNo, typCNItmLine.ConsignmentLineID, typConnection)
 							typCNItmLine._TrackingLocationID = typChildCon.DeliveryDepotID
-							typCNItmLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocationType.Depot, ManageParameters.ReturnTypes.Code)
+							typCNItmLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.Code)
 						End If
 
 						typCNItmLine.ID = 0
@@ -681,7 +681,7 @@ skilets:
 			sSQL &= " AND FinancialStatusID IN (" & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.Code)
 			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Priced, ManageParameters.ReturnTypes.Code)
 			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Invoiced, ManageParameters.ReturnTypes.Code)
-			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Ready_To_Invoice, ManageParameters.ReturnTypes.Code)
+			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Ready, ManageParameters.ReturnTypes.Code)
 			sSQL &= ") "
 			sSQL &= " AND PhysicalStatusID IN (" & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Delivered, ManageParameters.ReturnTypes.Code)
 			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Entered, ManageParameters.ReturnTypes.Code)
@@ -701,9 +701,9 @@ skilets:
 
 			Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-				Case ErrorStatus.Empty
+				Case TrueFalseErrorType.True
 					Return False
-				Case ErrorStatus.Error
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Return False
 			End Select
@@ -768,7 +768,7 @@ skilets:
 					Return True
 				End If
 
-				Dim lRecordLockTypeID As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", e_RecordLocks.Consignment, ManageParameters.ReturnTypes.Code)
+				Dim lRecordLockTypeID As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.Consignment, ManageParameters.ReturnTypes.Code)
 				Dim sLocked As String = ""
 				Dim objParentCon As cls_TMS_Consignment
 				' Starting at -1 makes the first increment give index 0, so the counter doubles as
@@ -887,7 +887,7 @@ skilets:
 										typNewItemLine.ItemNo = iConItemNo
 										typNewItemLine.Barcode = clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(objParentCon, typNewItemLine.ItemNo, typNewItemLine.ConsignmentLineID, typConnection)
 										typNewItemLine._TrackingLocationID = typChildCon.DeliveryDepotID
-										typNewItemLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocationType.Depot, ManageParameters.ReturnTypes.Code)
+										typNewItemLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.Code)
 										.CNItemLines.Add(typNewItemLine)
 									Next
 								End If
@@ -913,7 +913,7 @@ skilets:
 							item.ItemNo = iConItemNo
 							item.Barcode = clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(objParentCon, item.ItemNo, item.ConsignmentLineID, typConnection)
 							item._TrackingLocationID = typChildCon.DeliveryDepotID
-							item._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocationType.Depot, ManageParameters.ReturnTypes.Code)
+							item._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.Code)
 							iConItemNo += 1
 						Next
 

@@ -33,10 +33,10 @@ Public Class clsContainer
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 ' lRow goes through CInt, so a value beyond Integer range throws and is caught
                 ' below.
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     'Handle error on checking if structure if empty or not
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True_Result
+                Case TrueFalseErrorType.False
                     'Variable declaration
                     Dim drData As DataRow
 
@@ -75,7 +75,7 @@ Public Class clsContainer
                     typFML_Container.KiloCapacityFlag = CType(CInt(drData("KiloCapacityFlag")), YesNoType)
 
                 ' No matching row leaves the object as constructed, the same as the error path.
-                Case TrueFalseErrorType.No_Result
+                Case TrueFalseErrorType.True
 
                 Case Else
                     'unknown results
@@ -196,21 +196,21 @@ Public Class clsContainer
             sSQL &= " FROM  FML_BatchCardContainer "
             sSQL &= " INNER JOIN FML_BatchCard ON FML_BatchCard.ID = FML_BatchCardContainer.BatchCardID "
             ' The status values are inserted unquoted, so GetValue must return numeric text.
-            sSQL &= " WHERE FML_BatchCard.StatusID IN( " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection, ManageParameters.ReturnTypes.ReturnString)
-            sSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection, ManageParameters.ReturnTypes.ReturnString)
+            sSQL &= " WHERE FML_BatchCard.StatusID IN( " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
+            sSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection, ManageParameters.ReturnTypes.ID)
             sSQL &= " ) AND FML_BatchCardContainer.ContainerID = " & lContainerID
 
             Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
                     Return True
-                Case TrueFalseErrorType.True_Result
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.No_Result
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -496,14 +496,14 @@ Public Class clsContainer
             Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
                     Return True
-                Case TrueFalseErrorType.True_Result
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.No_Result
+                Case TrueFalseErrorType.True
 
                     Return False
             End Select
@@ -528,19 +528,19 @@ Public Class clsContainer
             ' The product ID is compared as a quoted string literal through Str2SQL.
             sSQL = "SELECT ID FROM FML_Container WHERE ProductID = " & typConnection.dbcConnector.Str2SQL(lProductID)
             sSQL &= " AND ID <> " & lExceptID
-            sSQL &= " AND Active = " & ActiveState.Active
+            sSQL &= " AND Active = " & YesNoType.Yes
 
             Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
                     Return True
-                Case TrueFalseErrorType.True_Result
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.No_Result
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -595,14 +595,14 @@ Public Class clsContainer
             Dim dts As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dts)
 
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case TrueFalseErrorType.No_Result
+                Case TrueFalseErrorType.True
                     'Record has been deleted from another terminal or error occuring
                     Return False
-                Case TrueFalseErrorType.True_Result
+                Case TrueFalseErrorType.False
                     'Returned 1 or more records
 
                     If dts.Tables(0).Rows.Count > 1 Then

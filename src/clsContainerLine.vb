@@ -14,7 +14,7 @@ Public Class clsContainerLine
         Try
             Dim oDataRow As System.Data.DataRow
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Exception
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
                     ' These column names must match the aliases built in GetSQL_FML_ContainerLine.
@@ -254,7 +254,7 @@ Public Class clsContainerLine
             ' An empty result is not an error: an empty dataset is still returned. Nothing is
             ' returned on an error and also after a caught exception.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Exception
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return Nothing
             End Select

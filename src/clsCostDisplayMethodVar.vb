@@ -14,7 +14,7 @@ Public Class clsCostDisplayMethodVar
         End Try
     End Sub
 
-    Public Shared Function GetValue(ByVal eType As EnumCostDiplayMethod, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.c_ID) As String
+    Public Shared Function GetValue(ByVal eType As EnumCostDiplayMethod, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
         Dim RV As String = ""
         Try
             If _dtvView Is Nothing Then LoadData(typConnection)

@@ -44,7 +44,7 @@ Public Class clsCreditor
             sSQL = GetSQL_Creditor(sSearchClause, typConnection)
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 ' No rows is not an error: the unfilled object is returned without a message.
                 Case TrueFalseErrorType.True
@@ -83,7 +83,7 @@ Public Class clsCreditor
             sSQL = GetSQL_Creditor(" WHERE [Code] = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND [ID] <> " & lExceptID, typConnection)
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.True
@@ -362,7 +362,7 @@ Public Class clsCreditor
         Dim drRow As DataRow
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.False
@@ -870,18 +870,18 @@ Public Class clsCreditor
                 sSQL &= " WHERE "
                 Select Case eSearch
                     Case AdvancedTextBox.eSearchField.Code : sSQL &= " [Code] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case AdvancedTextBox.eSearchField.Name : sSQL &= " [Name] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
+                    Case AdvancedTextBox.eSearchField.Description : sSQL &= " [Name] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
-                ' Active.YES goes in as its numeric value. Val of an empty or non-numeric sSearch1
+                ' YesNoType.Yes goes in as its numeric value. Val of an empty or non-numeric sSearch1
                 ' is 0, which adds no group filter.
-                sSQL &= " AND Active = " & Active.YES
+                sSQL &= " AND Active = " & YesNoType.Yes
                 'Search1 = Creditor Group
                 If Val(sSearch1) > 0 Then sSQL &= " AND CreditorGroupID = " & Val(sSearch1)
             End If
 
             dtsResults = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsResults)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                            chlHandler.DatabaseObject.GetErrorException, _
                                            MsgBoxStyle.Critical)

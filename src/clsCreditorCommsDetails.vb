@@ -799,7 +799,7 @@ Public Class clsCreditorCommsDetails
                         Dim lParamID As Long
                         Dim strParamText As String = ""
                         strParamText = "PRINTED"
-                        Select Case _typConnection.prmParameters.SearchParamID("DELIVERY_METHOD", SearchParam_Types.ParamIsCode, strParamText, lParamID, Nothing)
+                        Select Case _typConnection.prmParameters.SearchParamID("DELIVERY_METHOD", SearchParam_Types.Code, strParamText, lParamID, Nothing)
                             Case RecordsFound.OneOnly
                                 Dim typParam As cls_Param = _typConnection.prmParameters.GetParamClass("DELIVERY_METHOD", lParamID)
                                 _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodIDColumnIndex) = lParamID
@@ -859,7 +859,7 @@ Public Class clsCreditorCommsDetails
             If strValue.Trim <> "" Then
                 ' A unique exact code match is taken directly. Any other result opens the
                 ' browse list, starting from the typed text.
-                Select Case _typConnection.prmParameters.SearchParamID("EXPORT_MAILING_TYPE", SearchParam_Types.ParamIsCode, strValue, lstrCode, Nothing)
+                Select Case _typConnection.prmParameters.SearchParamID("EXPORT_MAILING_TYPE", SearchParam_Types.Code, strValue, lstrCode, Nothing)
                     Case RecordsFound.OneOnly
                         typParam = _typConnection.prmParameters.GetParamClass("EXPORT_MAILING_TYPE", lstrCode)
                         _grdGrid.Item(_grdGrid.CurrentRowIndex, _iExportMailingTypeIDColumnIndex) = lstrCode
@@ -872,7 +872,7 @@ Public Class clsCreditorCommsDetails
                             Dim lParamID As Long
                             Dim strPost As String = ""
                             strPost = "PRINTED"
-                            Select Case _typConnection.prmParameters.SearchParamID("DELIVERY_METHOD", SearchParam_Types.ParamIsCode, strPost, lParamID, Nothing)
+                            Select Case _typConnection.prmParameters.SearchParamID("DELIVERY_METHOD", SearchParam_Types.Code, strPost, lParamID, Nothing)
                                 Case RecordsFound.OneOnly
                                     Dim typPostParam As cls_Param = _typConnection.prmParameters.GetParamClass("DELIVERY_METHOD", lParamID)
                                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodIDColumnIndex) = lParamID
@@ -896,7 +896,7 @@ Public Class clsCreditorCommsDetails
                                 Dim lParamID As Long
                                 Dim strPost As String = ""
                                 strPost = "PRINTED"
-                                Select Case _typConnection.prmParameters.SearchParamID("DELIVERY_METHOD", SearchParam_Types.ParamIsCode, strPost, lParamID, Nothing)
+                                Select Case _typConnection.prmParameters.SearchParamID("DELIVERY_METHOD", SearchParam_Types.Code, strPost, lParamID, Nothing)
                                     Case RecordsFound.OneOnly
                                         Dim typPostParam As cls_Param = _typConnection.prmParameters.GetParamClass("DELIVERY_METHOD", lParamID)
                                         _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodIDColumnIndex) = lParamID
@@ -978,7 +978,7 @@ Public Class clsCreditorCommsDetails
             If strValue.Trim <> "" Then
                 ' Same lookup rule as the export mailing column: a unique exact code,
                 ' otherwise a browse that starts from the typed text.
-                Select Case _typConnection.prmParameters.SearchParamID("DELIVERY_METHOD", SearchParam_Types.ParamIsCode, strValue, lstrCode, Nothing)
+                Select Case _typConnection.prmParameters.SearchParamID("DELIVERY_METHOD", SearchParam_Types.Code, strValue, lstrCode, Nothing)
                     Case RecordsFound.OneOnly
                         typParam = _typConnection.prmParameters.GetParamClass("DELIVERY_METHOD", lstrCode)
                         _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodIDColumnIndex) = lstrCode
@@ -1043,7 +1043,7 @@ Public Class clsCreditorCommsDetails
             _grdGrid.Item(_grdGrid.CurrentRowIndex, _iEmailTypeIDColumnIndex) = 0
             strValue = _grdGrid.Item(_grdGrid.CurrentRowIndex, _iEmailTypeColumnIndex).ToString
             If strValue.Trim <> "" Then
-                Select Case _typConnection.prmParameters.SearchParamID("EMAIL_TYPE", SearchParam_Types.ParamIsCode, strValue, lstrCode, Nothing)
+                Select Case _typConnection.prmParameters.SearchParamID("EMAIL_TYPE", SearchParam_Types.Code, strValue, lstrCode, Nothing)
                     Case RecordsFound.OneOnly
                         typParam = _typConnection.prmParameters.GetParamClass("EMAIL_TYPE", lstrCode)
                         _grdGrid.Item(_grdGrid.CurrentRowIndex, _iEmailTypeIDColumnIndex) = lstrCode
@@ -1104,7 +1104,7 @@ Public Class clsCreditorCommsDetails
             _grdGrid.Item(_grdGrid.CurrentRowIndex, _iAttachFileFormatTypeIDColumnIndex) = 0
             strValue = _grdGrid.Item(_grdGrid.CurrentRowIndex, _iAttachFileFormatTypeColumnIndex).ToString
             If strValue.Trim <> "" Then
-                Select Case _typConnection.prmParameters.SearchParamID("EMAIL_ATTACH_FILE_TYPE", SearchParam_Types.ParamIsCode, strValue, lstrCode, Nothing)
+                Select Case _typConnection.prmParameters.SearchParamID("EMAIL_ATTACH_FILE_TYPE", SearchParam_Types.Code, strValue, lstrCode, Nothing)
                     Case RecordsFound.OneOnly
                         typParam = _typConnection.prmParameters.GetParamClass("EMAIL_ATTACH_FILE_TYPE", lstrCode)
                         _grdGrid.Item(_grdGrid.CurrentRowIndex, _iAttachFileFormatTypeIDColumnIndex) = lstrCode
@@ -1174,7 +1174,7 @@ Public Class clsCreditorCommsDetails
             _grdGrid.Item(_grdGrid.CurrentRowIndex, _iTelephoneTypeIDColumnIndex) = 0
             strValue = _grdGrid.Item(_grdGrid.CurrentRowIndex, _iTelephoneTypeColumnIndex).ToString
             If strValue.Trim <> "" Then
-                Select Case _typConnection.prmParameters.SearchParamID("TELEPHONE_TYPE", SearchParam_Types.ParamIsCode, strValue, lstrCode, hshOptionalSearchFields)
+                Select Case _typConnection.prmParameters.SearchParamID("TELEPHONE_TYPE", SearchParam_Types.Code, strValue, lstrCode, hshOptionalSearchFields)
                     Case RecordsFound.OneOnly
                         typParam = _typConnection.prmParameters.GetParamClass("TELEPHONE_TYPE", lstrCode)
                         _grdGrid.Item(_grdGrid.CurrentRowIndex, _iTelephoneTypeIDColumnIndex) = lstrCode
@@ -1246,7 +1246,7 @@ Public Class clsCreditorCommsDetails
             If strValue.Trim <> "" Then
                 ' The search uses the fax filter, so a code with FlagField1 0 typed here is
                 ' not accepted directly and opens the browse instead.
-                Select Case _typConnection.prmParameters.SearchParamID("TELEPHONE_TYPE", SearchParam_Types.ParamIsCode, strValue, lstrCode, hshOptionalSearchFields)
+                Select Case _typConnection.prmParameters.SearchParamID("TELEPHONE_TYPE", SearchParam_Types.Code, strValue, lstrCode, hshOptionalSearchFields)
                     Case RecordsFound.OneOnly
                         typParam = _typConnection.prmParameters.GetParamClass("TELEPHONE_TYPE", lstrCode)
                         _grdGrid.Item(_grdGrid.CurrentRowIndex, _iFaxTypeIDColumnIndex) = lstrCode

@@ -323,7 +323,7 @@ Public Class clsCreditorGLAccount
 
                         For i = 0 To .Rows.Count - 1
                             typCreditorGLAccount = Populate_CreditorGLAccount(dtsDataSet, typConnection, i)
-                            GetCreditorGLAccounts(i) = typCreditorGLAccount
+                            GetCreditorGLAccounts.SetValue(typCreditorGLAccount, i)
                         Next
                     End With
                 Case TrueFalseErrorType.Error

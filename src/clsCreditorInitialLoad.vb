@@ -27,9 +27,9 @@ Public Class clsCreditorInitialLoad
             ' An empty dataset leaves the new instance untouched, so callers get a blank object
             ' rather than Nothing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     ' No action here
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow picks the row, and the default of 0 reads only the first one.
                     drwRow = dtsDataset.Tables(0).Rows(lRow)
                     typData.ID = drwRow.Item("ID")
@@ -372,10 +372,10 @@ Public Class clsCreditorInitialLoad
                 ' The four IDs are shared and loaded together, but only the transaction type ID
                 ' guards the load. If that lookup returns 0, all four are fetched again on the
                 ' next call.
-                _lTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.GL_CreditorsLedger, GL_Codes.CRD_InitialTransfer, ManageParameters.SearchParam_SortByTypes.ShortName)
-                _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.System_Management, System_Document_References.Supplier_Initial_Loading, ManageParameters.SearchParam_SortByTypes.ShortName)
-                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.System_Management, System_Management_Record_Locks.Creditor, ManageParameters.SearchParam_SortByTypes.Name)
-                _lOpenStatusID = typConnection.prmParameters.GetParamID("GL_PERIOD_STATUS", ManageParameters.SearchParam_Types.System_Management, FMS_General_Codes.GL_Priod_Open, ManageParameters.SearchParam_SortByTypes.ShortName)
+                _lTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, eCreditorTransactionRecordType.InitialLoading, ManageParameters.SearchParam_SortByTypes.ID)
+                _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, eDocumentReferenceType.Creditor_InitialLoading, ManageParameters.SearchParam_SortByTypes.ID)
+                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, eRecordLockType.Creditor, ManageParameters.SearchParam_SortByTypes.ID)
+                _lOpenStatusID = typConnection.prmParameters.GetParamID("GL_PERIOD_STATUS", ManageParameters.SearchParam_Types.NumField1, eGL_Period_Status.OPEN, ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             'Get open periods
@@ -444,7 +444,7 @@ Public Class clsCreditorInitialLoad
                         Dim typRecLockType As cls_RecordLock = clsRecordLock.Populate(_lLockTypeID, typLoading.CreditorID, typConnection)
                         Dim sErrorTitle As String = ""
                         If clsRecordLock.CheckLock(typRecLockType, False, typConnection, sLogin, sErrorTitle) _
-                                         <> DBConnector.TrueFalseErrorType.FalseValue Then
+                                         <> DBConnector.TrueFalseErrorType.False Then
                             htbCreditorLocked.Item(typLoading.CreditorID) = True
                             cCreditor.GetDetails(typLoading.CreditorID, sCreditorCode, sCreditorName, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
                             sErrorMsg = sErrorMsg & ControlChars.Tab & "[" & sCreditorCode & "] " & sCreditorName & " locked by " & sLogin & ControlChars.NewLine

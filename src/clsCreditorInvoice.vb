@@ -193,7 +193,7 @@ Public Class clsCreditorInvoice
 
                 ' update transaction due date if it has been updated
                 If _lDocTypeID = 0 Then
-                    _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.MappingData, ManageParameters.eMapping.CreditorInvoice)
+                    _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, ManageParameters.eMapping.CreditorInvoice)
                 End If
                 sSql = "UPDATE FMS_CreditorTransaction "
                 sSql = sSql & " SET DueDate = " & typConnection.dbcConnector.Date2SQL(typFMS_CreditorInvoice.DueDate)
@@ -369,7 +369,7 @@ Public Class clsCreditorInvoice
         Try
 
             'This also invalidates stock allocations to this PO
-            GetSQL_RemoveInvoiceIDFromPurchaseOrder &= " UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & clsGlobalConstants.DB_TRUE
+            GetSQL_RemoveInvoiceIDFromPurchaseOrder &= " UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & YesNoType.Yes
             GetSQL_RemoveInvoiceIDFromPurchaseOrder &= " FROM PurchaseOrder "
             GetSQL_RemoveInvoiceIDFromPurchaseOrder &= " INNER JOIN WMS_StockDistribution ON WMS_StockDistribution.DocumentID = PurchaseOrder.ID AND WMS_StockDistribution.DocumentType = " & 10
             GetSQL_RemoveInvoiceIDFromPurchaseOrder &= " WHERE PurchaseOrder.InvoiceID = " & lInvoiceID
@@ -943,18 +943,18 @@ Public Class clsCreditorInvoice
             sSQL = ""
 
             sSQL &= " SELECT "
-            If eSearch <> eSearchField.ByID Then sSQL &= "  TOP 2 "
+            If eSearch <> eSearchField.ID Then sSQL &= "  TOP 2 "
             sSQL &= "  [ID] "
             sSQL &= "  , [InvoiceNo] "
             sSQL &= " FROM "
             sSQL &= "   [FMS_CreditorInvoice] "
-            If eSearch = eSearchField.ByID Then
+            If eSearch = eSearchField.ID Then
                 sSQL &= " WHERE [ID] = " & lID
             Else
                 sSQL &= " WHERE "
 
                 Select Case eSearch
-                    Case eSearchField.ByCode
+                    Case eSearchField.Code
                         sSQL &= " [InvoiceNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
                 End Select
@@ -974,9 +974,9 @@ Public Class clsCreditorInvoice
             ' The AdjustNoteFlag filter is always applied. True keeps only rows with
             ' AdjustNoteFlag = DB_FALSE, and False keeps only rows with DB_TRUE.
             If _bInvoiceOnly Then
-                sSQL &= " AND [AdjustNoteFlag] = " & clsGlobalConstants.DB_FALSE
+                sSQL &= " AND [AdjustNoteFlag] = " & YesNoType.No
             Else
-                sSQL &= " AND [AdjustNoteFlag] = " & clsGlobalConstants.DB_TRUE
+                sSQL &= " AND [AdjustNoteFlag] = " & YesNoType.Yes
             End If
 
             dtsDataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
@@ -1031,7 +1031,7 @@ Public Class clsCreditorInvoice
                 sSql &= " WHERE [ID] = " & lInvoiceID
 
                 'This also invalidates stock allocations to this PO
-                sSql &= " UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & clsGlobalConstants.DB_TRUE
+                sSql &= " UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & YesNoType.Yes
                 sSql &= " FROM PurchaseOrder "
                 sSql &= " INNER JOIN WMS_StockDistribution ON WMS_StockDistribution.DocumentID = PurchaseOrder.ID AND WMS_StockDistribution.DocumentType = " & 10
                 ' With a PurchaseOrderID only that PO is flagged and unlinked. Otherwise every
@@ -1071,9 +1071,9 @@ Public Class clsCreditorInvoice
                     ' invoice, DocReferenceID is passed to set the manifest's financial status
                     ' back to Entered.
                     Select Case .DocReferenceTypeID
-                        Case CLng(clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.LocalSubcontractorInvoice, , typConnection))
+                        Case CLng(clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.LocalSubcontractorInvoice, ManageParameters.ReturnTypes.ID, typConnection))
                             sSql &= clsSubcontractorPaymentFunction.GetSQL_CancelSubcontractorPaymentByInvoiceID(lInvoiceID, typConnection)
-                        Case CLng(clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.LinehaulSubcontractorInvoice, , typConnection))
+                        Case CLng(clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.LinehaulSubcontractorInvoice, ManageParameters.ReturnTypes.ID, typConnection))
                             'Set manifest status to entered
                             sSql &= clsManifestInvoicingFunction.GetSQL_UpdateManifestFinancialStatus(.DocReferenceID, eSubcontractorPaymentStatus.Entered, typConnection)
                     End Select
@@ -1098,11 +1098,11 @@ Public Class clsCreditorInvoice
     Public Shared Function SetInvoicePrinted(lInvoiceID As Long, ByVal typConnection As clsConnectionVars, Optional ByVal bIsPrinted As Boolean = True) As Boolean
 
         SetInvoicePrinted = False
-        Dim nPrintFlag As Integer = clsGlobalConstants.DB_TRUE
+        Dim nPrintFlag As Integer = YesNoType.Yes
 
         Try
             If bIsPrinted = False Then
-                nPrintFlag = clsGlobalConstants.DB_FALSE
+                nPrintFlag = YesNoType.No
             End If
 
             Dim sSql As String = ""
@@ -1257,13 +1257,13 @@ Public Class clsCreditorInvoice
     Public Shared Function ApproveInvoicesForPayment(ByVal lstInvoiceID As List(Of Long), ByVal typConnection As clsConnectionVars) As Boolean
         Try
             Dim sSQL As String = ""
-            sSQL = "UPDATE FMS_CreditorInvoice SET PaymentApprovedFlag = " & clsGlobalConstants.DB_TRUE
+            sSQL = "UPDATE FMS_CreditorInvoice SET PaymentApprovedFlag = " & YesNoType.Yes
             sSQL &= " , ApprovedbyID = " & typConnection.chlHandler.UserID
             sSQL &= " , WhenApproved = GetDate() "
             sSQL &= " FROM FMS_CreditorInvoice "
             sSQL &= " WHERE ID IN (" & String.Join(",", lstInvoiceID) & ") "
-            sSQL &= " AND PaymentApprovedFlag = " & clsGlobalConstants.DB_FALSE
-            sSQL &= " AND InvoiceUpdated = " & clsGlobalConstants.DB_TRUE
+            sSQL &= " AND PaymentApprovedFlag = " & YesNoType.No
+            sSQL &= " AND InvoiceUpdated = " & YesNoType.Yes
             Dim blnResult As Boolean = typConnection.dbcConnector.ExecSQL(sSQL)
             If blnResult = False Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
@@ -1287,7 +1287,7 @@ Public Class clsCreditorInvoice
             Dim sRecordsLocked As String = ""
             For Each lInvoiceID In lstInvoiceID
                 Dim sLockedByUser As String = ""
-                Dim typRecordLock As cls_RecordLock = clsRecordLock.Populate(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.MappingData, ManageParameters.eMapping.Invoice), lInvoiceID, typConnection)
+                Dim typRecordLock As cls_RecordLock = clsRecordLock.Populate(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, ManageParameters.eMapping.Invoice), lInvoiceID, typConnection)
                 If clsRecordLock.CheckLock(typRecordLock, False, typConnection, sLockedByUser) <> TrueFalseErrorType.False Then
                     ' The invoice number is read only to name the locked invoice in the
                     ' message.

@@ -20,7 +20,7 @@ Public Class clsCreditorInvoiceContainer
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 ' Only the has-data case reads a row. An empty dataset returns the new object with
                 ' its default values.
-                Case Is = DBConnector.TrueFalseErrorType.Is_False '(there is data)
+                Case Is = DBConnector.TrueFalseErrorType.False '(there is data)
 
                     ' lRow must be a valid row index, and the default of 0 reads the first row. An
                     ' index out of range throws, which is reported below, and the blank object is
@@ -34,7 +34,7 @@ Public Class clsCreditorInvoiceContainer
 
                     End With
 
-                Case Is = DBConnector.TrueFalseErrorType.Is_Error
+                Case Is = DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             End Select
@@ -287,14 +287,14 @@ Public Class clsCreditorInvoiceContainer
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case Is = DBConnector.TrueFalseErrorType.Is_False '(there is data)
+                Case Is = DBConnector.TrueFalseErrorType.False '(there is data)
 
                     For iCount As Integer = 0 To dtsTemp.Tables(0).Rows.Count - 1
                         ' The row index is passed so each row becomes its own object.
                         typTemp.Add(Populate_FMS_CreditorInvoiceContainer(dtsTemp, typConnection, iCount))
                     Next iCount
 
-                Case Is = DBConnector.TrueFalseErrorType.Is_Error
+                Case Is = DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 

@@ -92,7 +92,7 @@ Public Class clsCreditorInvoiceDistribution
             typFMS_CreditorInvoiceDist.CurrencyID = CLng(.Item("CurrencyID"))
 
           End With
-        Case -1
+        Case DBConnector.TrueFalseErrorType.Error
           ' ERROR
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
       End Select
@@ -460,7 +460,7 @@ Public Class clsCreditorInvoiceDistribution
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
         Case 0
           lngReturn = CLng(dtsDataset.Tables(0).Rows(0).Item("CreditorGroupID"))
-        Case -1
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                typConnection.dbcConnector.GetErrorException, vbCritical)
       End Select
@@ -530,7 +530,7 @@ Public Class clsCreditorInvoiceDistribution
                                                                                                  lRow)
           Next
 
-        Case -1
+        Case DBConnector.TrueFalseErrorType.Error
           ' ERROR
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 

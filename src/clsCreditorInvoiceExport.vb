@@ -19,19 +19,19 @@ Public Class clsCreditorInvoiceExport
 
       Dim typCreditorExportHeader As New cls_FMS_CreditorInvoiceExportHeader
 
-      DefaultFilePrefix = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.ParamName, "PREFIX_LINEHAUL").TextField1
-      DefaultFileSuffix = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.ParamName, "SUFFIX_LINEHAUL").TextField1
+      DefaultFilePrefix = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.Code, "PREFIX_LINEHAUL").TextField1
+      DefaultFileSuffix = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.Code, "SUFFIX_LINEHAUL").TextField1
 
-      DefaultFilePrefixLocalSub = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.ParamName, "PREFIX_LOCALSUB").TextField1
-      DefaultFileSuffixLocalSub = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.ParamName, "SUFFIX_LOCALSUB").TextField1
+      DefaultFilePrefixLocalSub = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.Code, "PREFIX_LOCALSUB").TextField1
+      DefaultFileSuffixLocalSub = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.Code, "SUFFIX_LOCALSUB").TextField1
 
-      DefaultFilePath = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.ParamName, "DEFAULT_EXPORT_PATH").TextField1
+      DefaultFilePath = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.Code, "DEFAULT_EXPORT_PATH").TextField1
 
       typCreditorExportHeader = clsFMS_CreditorInvoiceExportHeader.GetFMS_CreditorInvoiceExportHeader(lCreditorExportHeaderID, typConnection)
 
       ' Linehaul exports use the LINEHAUL prefix and suffix, and every other invoice type uses the
       ' LOCALSUB pair. Example: prefix "LH", export number 25 and suffix "_A" give "LH25_A.csv".
-      If typCreditorExportHeader.Invoice_Type = Creditor_Invoice_Types.Linehaul Then
+      If typCreditorExportHeader.Invoice_Type = eCreditor_Export_Type.Linehaul Then
 
         msFileName = DefaultFilePrefix & typCreditorExportHeader.Export_Number & DefaultFileSuffix & ".csv"
 
@@ -101,9 +101,9 @@ Public Class clsCreditorInvoiceExport
       ' lTaxGLAcctID is the account that marks GST distribution lines, which are split out below.
       Call gcsiClient.GeneralLedger.SetCreditorTax_GLDetails(lTaxGLAcctID, lGLAcctID)
 
-      sDescInvoice = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.ParamName, "Desc_Invoice").TextField1
-      sDocTypeInvoice = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.ParamName, "Doc_Type_Invoice").TextField1
-      sLineReference = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.ParamName, "DIST_REFERENCE_INVOICE").TextField1
+      sDescInvoice = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.Code, "Desc_Invoice").TextField1
+      sDocTypeInvoice = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.Code, "Doc_Type_Invoice").TextField1
+      sLineReference = typConnection.prmParameters.GetParamClass("CREDITOR_INVOICE_EXPORT", SearchParam_SortByTypes.Code, "DIST_REFERENCE_INVOICE").TextField1
 
       ' @TypeID selects the 'GP' ledger mapping type.
       sSQL = "Declare @TypeID as bigint"

@@ -31,10 +31,10 @@ Public Class clsCreditorInvoicePurchaseOrder
 				' An empty dataset or a failed check leaves every field of the returned record at
 				' its default of 0, so callers cannot tell the two cases apart.
 				Select Case .dbcConnector.DatasetIsEmpty(dtsDataset)
-					Case TrueFalseErrorType.ErrorOccurred
+					Case TrueFalseErrorType.Error
 						.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 						bCancel = True
-					Case TrueFalseErrorType.TrueValue
+					Case TrueFalseErrorType.True
 						bCancel = True
 				End Select
 

@@ -29,20 +29,20 @@ Public Class clsCreditorInvoiceUpdate
     ''' </summary>
     Public Sub New(typConnection As clsConnectionVars)
         Try
-            _lInvoiceTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.Param_ID, 1, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lAdjustNoteTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.Param_ID, 4, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lServiceInvTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.Param_ID, 7, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lServiceAdjTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.Param_ID, 12, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lReverseInvTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.Param_ID, 9, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lReverseCredTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.Param_ID, 10, ManageParameters.SearchParam_SortByTypes.Param_ID)
+            _lInvoiceTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 1, ManageParameters.SearchParam_SortByTypes.ID)
+            _lAdjustNoteTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 4, ManageParameters.SearchParam_SortByTypes.ID)
+            _lServiceInvTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 7, ManageParameters.SearchParam_SortByTypes.ID)
+            _lServiceAdjTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 12, ManageParameters.SearchParam_SortByTypes.ID)
+            _lReverseInvTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 9, ManageParameters.SearchParam_SortByTypes.ID)
+            _lReverseCredTxnTypeID = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 10, ManageParameters.SearchParam_SortByTypes.ID)
 
-            _lInvoiceTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.Param_ID, 8, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lAdjustNoteTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.Param_ID, 10, ManageParameters.SearchParam_SortByTypes.Param_ID)
+            _lInvoiceTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, 8, ManageParameters.SearchParam_SortByTypes.ID)
+            _lAdjustNoteTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, 10, ManageParameters.SearchParam_SortByTypes.ID)
 
-            _lInvoiceLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Param_ID, 40, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lAdjustNoteLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Param_ID, 41, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lServiceInvLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Param_ID, 161, ManageParameters.SearchParam_SortByTypes.Param_ID)
-            _lServiceAdjLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Param_ID, 215, ManageParameters.SearchParam_SortByTypes.Param_ID)
+            _lInvoiceLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, 40, ManageParameters.SearchParam_SortByTypes.ID)
+            _lAdjustNoteLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, 41, ManageParameters.SearchParam_SortByTypes.ID)
+            _lServiceInvLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, 161, ManageParameters.SearchParam_SortByTypes.ID)
+            _lServiceAdjLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, 215, ManageParameters.SearchParam_SortByTypes.ID)
             ' ValidateInvoiceDistributions uses _lTradeCreditorAccountID as the default account
             ' for summing distributions.
             gcsiClient.GeneralLedger.SetTradeCreditor_GLDetails(_lTradeCreditorAccountID, 0)
@@ -155,7 +155,7 @@ Public Class clsCreditorInvoiceUpdate
             If typInvoice.PaymentHoldID > 0 Then Return False
 
             'exit if invoice has been updated already
-            If typInvoice.InvoiceUpdated = eYesNo.Yes And Not bIsReverse Then Return False
+            If typInvoice.InvoiceUpdated = DBConnector.YesNoType.Yes And Not bIsReverse Then Return False
 
             ' Any other AdjustNoteFlag value leaves the lock type at 0.
             Select Case typInvoice.AdjustNoteFlag
@@ -173,7 +173,7 @@ Public Class clsCreditorInvoiceUpdate
             _typRecordLock = clsRecordLock.Populate(_lCalendarLock, typInvoice.ID, typConnection, "")
             ' Any result other than False, including an error, treats the invoice as locked. The
             ' line is queued for a single summary message.
-            If clsRecordLock.CheckLock(_typRecordLock, False, typConnection, _strLockUserName, "", False, False, 0) <> TrueFalseErrorType.False Then
+            If clsRecordLock.CheckLock(_typRecordLock, False, typConnection, _strLockUserName, "", False, False, 0) <> DBConnector.TrueFalseErrorType.False Then
                 _sMessage &= vbTab & typInvoice.InvoiceNo & " locked by " & _strLockUserName & vbNewLine
                 Return False
             End If
@@ -229,9 +229,9 @@ Public Class clsCreditorInvoiceUpdate
                 If bIsReverse = True Then
                     ' A reversal clears the updated flag so the invoice can be posted again. Both
                     ' paths store the GL period used.
-                    _strSQL = clsCreditorInvoice.GetSQL_UpdateInvoiceUpdatedFlag(lInvoiceID, eYesNo.No, _typCalendar.ID, typConnection)
+                    _strSQL = clsCreditorInvoice.GetSQL_UpdateInvoiceUpdatedFlag(lInvoiceID, DBConnector.YesNoType.No, _typCalendar.ID, typConnection)
                 Else
-                    _strSQL = clsCreditorInvoice.GetSQL_UpdateInvoiceUpdatedFlag(lInvoiceID, eYesNo.Yes, _typCalendar.ID, typConnection)
+                    _strSQL = clsCreditorInvoice.GetSQL_UpdateInvoiceUpdatedFlag(lInvoiceID, DBConnector.YesNoType.Yes, _typCalendar.ID, typConnection)
                 End If
 
                 'update creditor balance
@@ -284,7 +284,7 @@ Public Class clsCreditorInvoiceUpdate
         Dim _decAmount As Decimal
         Dim _GLAccountID As Long = _lTradeCreditorAccountID
         Dim _GLLocationID As Long = 0
-        Dim _iTrueFalse As TrueFalseErrorType
+        Dim _iTrueFalse As DBConnector.TrueFalseErrorType
         Try
 
             ' Currency 0 or the operating currency uses the default trade creditor account. Other
@@ -302,8 +302,8 @@ Public Class clsCreditorInvoiceUpdate
             _iTrueFalse = typConnection.dbcConnector.DatasetIsEmpty(_dataset)
             ' A query error fails validation without a message. No rows means the totals are not
             ' compared.
-            If _iTrueFalse <> TrueFalseErrorType.Error Then
-                If _iTrueFalse = TrueFalseErrorType.False Then
+            If _iTrueFalse <> DBConnector.TrueFalseErrorType.Error Then
+                If _iTrueFalse = DBConnector.TrueFalseErrorType.False Then
 
                     _decAmount = gcmlFunction.GetValue(_dataset.Tables(0).Rows(0)("Amount").ToString(), -1)
                     ' Creditor-account distribution lines carry the opposite sign to NettAmount,
@@ -594,7 +594,7 @@ Public Class clsCreditorInvoiceUpdate
                     End If
 
                     'Will stop an Invoice Adjustment for an unposted Invoice (ie not yet fully allocated)
-                    If _typInv.InvoiceUpdated = eYesNo.No Then 'the InvoiceUpdated field is the posted flag. So we need to use the posted flag
+                    If _typInv.InvoiceUpdated = DBConnector.YesNoType.No Then 'the InvoiceUpdated field is the posted flag. So we need to use the posted flag
                         typConnection.chlHandler.MLMsg_Handler("clsCreditorInvoiceUpdate_3", MsgBoxStyle.Exclamation, {typInvoice.InvoiceNo})
                         Return False
                     End If
@@ -612,7 +612,7 @@ Public Class clsCreditorInvoiceUpdate
             End If
 
             With _typCreditorTxn
-                .AutoAllocation = eYesNo.Yes
+                .AutoAllocation = DBConnector.YesNoType.Yes
                 .CreditorID = typInvoice.CreditorID
 
                 If bIsReverse Then
@@ -627,7 +627,7 @@ Public Class clsCreditorInvoiceUpdate
                     ' 110 and closing 0.
                     .OpeningBalanceAmount = .ClosingBalanceAmount
                     .ClosingBalanceAmount = .ClosingBalanceAmount + typInvoice.NettAmount
-                    .IsReversed = eYesNo.Yes
+                    .IsReversed = DBConnector.YesNoType.Yes
 
                 ElseIf typInvoice.AdjustNoteInvoiceID > 0 Then
                     .PaymentReferenceID = typInvoice.ID
@@ -706,7 +706,7 @@ Public Class clsCreditorInvoiceUpdate
             ' The reversed flag is set after the insert, so the new row is included. Adjustment
             ' notes are matched by their payment type and ID, invoices by document type and ID.
             If bIsReverse Then
-                _strSQL &= " UPDATE FMS_CreditorTransaction SET IsReversed = " & eYesNo.Yes
+                _strSQL &= " UPDATE FMS_CreditorTransaction SET IsReversed = " & DBConnector.YesNoType.Yes
                 If typInvoice.AdjustNoteInvoiceID > 0 Then
                     _strSQL &= " WHERE PaymentTypeID = " & _typCreditorTxn.PaymentTypeID
                     _strSQL &= " AND PaymentReferenceID = " & _typCreditorTxn.PaymentReferenceID & vbNewLine
@@ -811,7 +811,7 @@ Public Class clsCreditorInvoiceUpdate
                 _typInvoice = clsCreditorInvoice.GetFMS_CreditorInvoice(lstInvoiceIDs(_intLoopCount), typConnection, False, True)
 
                 'Check that the invoice record is in a final state
-                If _typInvoice.StatusID <> clsParamVar.GetID(typConnection, "INVOICE_STATUS", 1, ManageParameters.ReturnTypes.Param_ID, False) Then
+                If _typInvoice.StatusID <> clsParamVar.GetID(typConnection, "INVOICE_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False) Then
                     typConnection.chlHandler.MLMsg_Handler("clsCreditorInvoiceUpdate_5", MsgBoxStyle.Exclamation, {_typInvoice.InvoiceNo})
                     Return False
                 End If
@@ -825,14 +825,14 @@ Public Class clsCreditorInvoiceUpdate
                     _strSQL &= " WHERE DocumentReferenceID = " & _typInvoice.ID
                     ' This is the same parameter key and number as _lInvoiceTypeID in the
                     ' constructor.
-                    _strSQL &= " AND DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 8, ManageParameters.ReturnTypes.Param_ID, False)
+                    _strSQL &= " AND DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 8, ManageParameters.ReturnTypes.NumField1, False)
                     _strSQL &= " ORDER BY RecordDate DESC, ID DESC"
                     _dtsDataset = typConnection.dbcConnector.GetDataSet(_strSQL)
 
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(_dtsDataset)
-                        Case TrueFalseErrorType.True
+                        Case DBConnector.TrueFalseErrorType.True
                             'Do nothing.
-                        Case TrueFalseErrorType.False
+                        Case DBConnector.TrueFalseErrorType.False
                             If _dtsDataset.Tables(0).Rows(0)("ClosingBalanceAmount") <> _typInvoice.NettAmount Then
                                 'Wont be able to reverse the Invoice as it has been partially allocated
                                 Dim _strClosingBalance As String = ""
@@ -845,7 +845,7 @@ Public Class clsCreditorInvoiceUpdate
                                 Return False
                             End If
 
-                        Case TrueFalseErrorType.Error
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End Select
                 End If
@@ -857,7 +857,7 @@ Public Class clsCreditorInvoiceUpdate
 
                     ' The period's creditor-invoice status must equal the one with parameter
                     ' number 1.
-                    If _typGLCalendar.CreditorsInvoicesStatusID <> clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", 1, ManageParameters.ReturnTypes.Param_ID, False) Then
+                    If _typGLCalendar.CreditorsInvoicesStatusID <> clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False) Then
                         typConnection.chlHandler.MLMsg_Handler("clsCreditorInvoiceUpdate_7", MsgBoxStyle.Exclamation, {_typInvoice.InvoiceNo, _typGLCalendar.GLPeriod})
                         Return False
                     Else

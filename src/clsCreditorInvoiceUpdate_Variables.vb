@@ -14,8 +14,8 @@ Public Class clsCreditorInvoiceUpdate_Variables
   Public Sub New(ByVal typConnection As clsConnectionVars)
 
     Try
-      lBASDocTypeID_CreditNote = typConnection.prmParameters.GetParamID("BAS_DOCUMENT_TYPE", SearchParam_Types.NumField1, BAS_Document_Types.SupplierCreditNote, SearchParam_SortByTypes.TextField1)
-      lBASDocTypeID_Invoice = typConnection.prmParameters.GetParamID("BAS_DOCUMENT_TYPE", SearchParam_Types.NumField1, BAS_Document_Types.SupplierInvoice, SearchParam_SortByTypes.TextField1)
+      lBASDocTypeID_CreditNote = typConnection.prmParameters.GetParamID("BAS_DOCUMENT_TYPE", SearchParam_Types.NumField1, eBasDocumentType.CreditorAdjustmentNote, SearchParam_SortByTypes.TextField1)
+      lBASDocTypeID_Invoice = typConnection.prmParameters.GetParamID("BAS_DOCUMENT_TYPE", SearchParam_Types.NumField1, eBasDocumentType.CreditorInvoice, SearchParam_SortByTypes.TextField1)
       lG14_ID = clsBASCategory.GetBASCategoryID(eBASCategories.G14, typConnection)
       lG18_ID = clsBASCategory.GetBASCategoryID(eBASCategories.G18, typConnection)
 

@@ -196,7 +196,7 @@ Public Class clsCreditorJournalDistribution
                             ' Cached in a shared field and built once, from the first connection
                             ' that gets here. Later calls reuse it whatever connection they pass.
                             If _typCreditorDefaults Is Nothing Then _typCreditorDefaults = New clsDefaultValueVar(typConnection, "CREDITOR")
-                            If Val(_typCreditorDefaults.GetValue("TRADECREDITOR_BY_CREDGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.GUI_FMS) Then
+                            If Val(_typCreditorDefaults.GetValue("TRADECREDITOR_BY_CREDGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                                 Dim lCreditorGroupID As Long
                                 lCreditorGroupID = GetCreditorGroup(lCreditorJournalID, typConnection)
                                 ' The return value is ignored. If this gives no IDs above 0, no

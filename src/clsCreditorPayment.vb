@@ -48,16 +48,16 @@ Public Class clsCreditorPayment
         ' and swallowed, which leaves the fields at 0. Callers then reload when their check field
         ' is still 0.
         Try
-            _lCreditorTxnTypeID_Payment = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", SearchParam_Types.ParamID, eCreditorTransactionTypes.Payment)
-            _lCreditorTxnTypeID_WithholdingTa = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", SearchParam_Types.ParamID, eCreditorTransactionTypes.WithholdingTax)
-            _lCreditorTxnTypeID_Adjustments = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", SearchParam_Types.ParamID, eCreditorTransactionTypes.Adjustments)
+            _lCreditorTxnTypeID_Payment = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", SearchParam_Types.NumField1, eCreditorTransactionRecordType.Payment)
+            _lCreditorTxnTypeID_WithholdingTa = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", SearchParam_Types.NumField1, eCreditorTransactionRecordType.WithholdingTax)
+            _lCreditorTxnTypeID_Adjustments = typConnection.prmParameters.GetParamID("CREDITOR_TXN_RECORD_TYPE", SearchParam_Types.NumField1, eCreditorTransactionRecordType.Adjustments)
 
-            _lCreditorDocTypeID_Invoice = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ParamID, eDocumentReferenceTypes.Invoice)
-            _lCreditorDocTypeID_CreditorPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ParamID, eDocumentReferenceTypes.Creditor_Payment)
-            _lCreditorDocTypeID_UnAllocatedPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ParamID, eDocumentReferenceTypes.UnAllocatedPayments)
-            _lCreditorDocTypeID_UnAllocatedAdjustment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ParamID, eDocumentReferenceTypes.UnAllocatedAdjustments)
-            _lCreditorDocTypeID_CreditorJournal = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ParamID, eDocumentReferenceTypes.Creditor_Journal)
-            _lCreditorDocTypeID_InitialLoad = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ParamID, eDocumentReferenceTypes.Creditor_InitialLoad)
+            _lCreditorDocTypeID_Invoice = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, eDocumentReferenceType.Creditor_Invoice)
+            _lCreditorDocTypeID_CreditorPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, eDocumentReferenceType.Creditor_Payment)
+            _lCreditorDocTypeID_UnAllocatedPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, eDocumentReferenceType.UnAllocated_Payment)
+            _lCreditorDocTypeID_UnAllocatedAdjustment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, eDocumentReferenceType.CreditorUnallocatedAdjustment)
+            _lCreditorDocTypeID_CreditorJournal = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, eDocumentReferenceType.Creditor_Journal)
+            _lCreditorDocTypeID_InitialLoad = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, eDocumentReferenceType.Creditor_InitialLoading)
 
         Catch excError As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, excError, MsgBoxStyle.Critical)
@@ -1261,16 +1261,16 @@ Public Class clsCreditorPayment
             dstData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case DBConnector.DatasetIsEmptyReturn.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A query error is reported and answered with True, so callers act as if a
                     ' prepayment line exists. An exception falls through and returns False.
                     Return True
 
-                Case DBConnector.DatasetIsEmptyReturn.DataExist
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
-                Case DBConnector.DatasetIsEmptyReturn.NoData
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch excError As Exception
@@ -1305,16 +1305,16 @@ Public Class clsCreditorPayment
             dstData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case DBConnector.DatasetIsEmptyReturn.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A query error answers True, so callers treat the document as fully paid. An
                     ' exception falls through to False.
                     Return True
 
-                Case DBConnector.DatasetIsEmptyReturn.DataExist
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
-                Case DBConnector.DatasetIsEmptyReturn.NoData
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch excError As Exception
@@ -1344,14 +1344,14 @@ Public Class clsCreditorPayment
             dstData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case DBConnector.DatasetIsEmptyReturn.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.DatasetIsEmptyReturn.NoData
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case DBConnector.DatasetIsEmptyReturn.DataExist
+                Case DBConnector.TrueFalseErrorType.False
 
                     Dim sFolioNo As String = dstData.Tables(0).Rows(0).Item("FolioNo").ToString
 
@@ -1557,7 +1557,7 @@ Public Class clsCreditorPayment
             'Get Trade CreditorGL Account by creditor group set in GLTxnFrom...
             '---------------------------------------
 
-            If Val(_typDefaultCreditor.GetValue("TRADECREDITOR_BY_CREDGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ParamID) Then
+            If Val(_typDefaultCreditor.GetValue("TRADECREDITOR_BY_CREDGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
 
                 ' The return value is ignored. If the lookup fills nothing, both IDs stay 0 and
                 ' the general account is used below.
@@ -1566,7 +1566,7 @@ Public Class clsCreditorPayment
             End If
 
             'Ticket #22503 - Now delegated to another area
-            bUseAutoInvoiceNo = CInt(Val(_typDefaultCreditorInvoice.GetValue("AUTO_CREDITORINVOICENO", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ParamID)
+            bUseAutoInvoiceNo = CInt(Val(_typDefaultCreditorInvoice.GetValue("AUTO_CREDITORINVOICENO", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)
 
             With CreditorInvoice
                 ._AutoInvoiceNo = bUseAutoInvoiceNo
@@ -1590,7 +1590,7 @@ Public Class clsCreditorPayment
                 .CreditorID = typBankAccount.CreditorID
                 .BasCategoryID = 0
                 .DocReferenceID = 0
-                .DocReferenceTypeID = clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.CreditCardInvoice, ManageParameters.ReturnTypes.ParamID, typConnection)
+                .DocReferenceTypeID = clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.CreditCardInvoice, ManageParameters.ReturnTypes.ID, typConnection)
                 .GrossAmount = typCreditorPayment.TotalAmount
                 .TaxAmount = 0
                 .Discount = 0
@@ -1698,7 +1698,7 @@ Public Class clsCreditorPayment
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetSQL_Update_CreditorPaymentsHeaderStatus(ByVal lPaymentHeaderID As Long, _
-                                                               ByVal eStatus As ePaymentStatus, _
+                                                               ByVal eStatus As clsPaymentStatusVar.ePaymentStatus, _
                                                                ByVal lChequeID As Long, _
                                                                ByVal typConnection As clsConnectionVars) As String
         GetSQL_Update_CreditorPaymentsHeaderStatus = ""
@@ -1706,7 +1706,7 @@ Public Class clsCreditorPayment
             Dim typPaymentStatusVar As New clsPaymentStatusVar(typConnection)
             ' Val gives 0 when the status parameter cannot be resolved, and that 0 is written as
             ' StatusID.
-            Dim lStatusID As Long = Val(typPaymentStatusVar.GetValue(eStatus, ManageParameters.ReturnTypes.ParamID))
+            Dim lStatusID As Long = Val(typPaymentStatusVar.GetValue(eStatus, ManageParameters.ReturnTypes.ID))
             GetSQL_Update_CreditorPaymentsHeaderStatus = " UPDATE [FMS_CreditorPaymentsHeader] "
             GetSQL_Update_CreditorPaymentsHeaderStatus &= " SET [StatusID] = " & lStatusID
             GetSQL_Update_CreditorPaymentsHeaderStatus &= ", [ChequeID] = " & lChequeID
@@ -1737,7 +1737,7 @@ Public Class clsCreditorPayment
             ' The used-status ID is cached in the public shared field. Once it is non-zero, it is
             ' not looked up again.
             If _lUsedChequeStatusID = 0 Then
-                _lUsedChequeStatusID = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", SearchParam_Types.ParamID, eChequeStatus.Used)
+                _lUsedChequeStatusID = typConnection.prmParameters.GetParamID("CHEQUE_STATUS", SearchParam_Types.NumField1, eChequeStatus.Used)
             End If
 
             ' Marks the cheque as used for the payment's creditor and TotalAmount. ChequeDate is

@@ -669,11 +669,11 @@ Public Class clsCreditorPayment_Bulk
                 ' The document type IDs are looked up once and then kept in Shared fields for the
                 ' life of the process, for every connection. Only the invoice ID is tested, so a
                 ' zero result for it repeats all five lookups on the next call.
-                _lCreditorDocTypeID_Invoice = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ConstantValue, CStr(eDocRefType.Invoice), SearchParam_SortByTypes.NumField1)
-                _lCreditorDocTypeID_CreditorPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ConstantValue, CStr(eDocRefType.CreditorPayment), SearchParam_SortByTypes.NumField1)
-                _lCreditorDocTypeID_UnAllocatedPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ConstantValue, CStr(eDocRefType.UnAllocatedPayment), SearchParam_SortByTypes.NumField1)
-				_lCreditorDocTypeID_CreditorJournal = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ConstantValue, CStr(eDocRefType.CreditorJournal), SearchParam_SortByTypes.NumField1)
-                _lCreditorDocTypeID_InitialLoad = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ConstantValue, CStr(eDocRefType.InitialLoad), SearchParam_SortByTypes.NumField1)
+                _lCreditorDocTypeID_Invoice = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, CStr(eDocumentReferenceType.Creditor_Invoice), SearchParam_SortByTypes.NumField1)
+                _lCreditorDocTypeID_CreditorPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, CStr(eDocumentReferenceType.Creditor_Payment), SearchParam_SortByTypes.NumField1)
+                _lCreditorDocTypeID_UnAllocatedPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, CStr(eDocumentReferenceType.UnAllocated_Payment), SearchParam_SortByTypes.NumField1)
+				_lCreditorDocTypeID_CreditorJournal = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, CStr(eDocumentReferenceType.Creditor_Journal), SearchParam_SortByTypes.NumField1)
+                _lCreditorDocTypeID_InitialLoad = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, CStr(eDocumentReferenceType.Creditor_InitialLoading), SearchParam_SortByTypes.NumField1)
             End If
 
             'Condition
@@ -1177,7 +1177,7 @@ Public Class clsCreditorPayment_Bulk
 			strSQL = strSQL & " WHERE [ID] = " & lBulkPaymentID & vbNewLine
 
 			strSQL = strSQL & "  UPDATE [FMS_CreditorPayment_Bulk] "
-			strSQL = strSQL & " SET [StatusID] = " & typPaymentStatus.GetValue(ePaymentStatus.Corrected)
+			strSQL = strSQL & " SET [StatusID] = " & typPaymentStatus.GetValue(clsPaymentStatusVar.ePaymentStatus.Corrected, ManageParameters.ReturnTypes.ID)
 			strSQL = strSQL & " WHERE ([ID] = " & lBulkPaymentID & " AND [TotalAmount] = 0) " & vbNewLine
 
 		Catch e As Exception

@@ -1,6 +1,6 @@
 Imports CentralHandlerLibrary
 Imports DBConnector
-Imports LANTAVIA_Enums
+Imports ICS_Enums
 Public Class clsCreditorPaymentsHeader
 
 #Region "Populate Functions"

@@ -16,7 +16,7 @@ Public Class clsCreditorPaymentsLines
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.NoError
+                Case TrueFalseErrorType.False
                     'We have a valid dataset, so populate the object.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         typFMS_CreditorPaymentsLines.ID = CLng(.Item("ID"))
@@ -61,7 +61,7 @@ Public Class clsCreditorPaymentsLines
                         End If
 
                     End With
-                Case TrueFalseErrorType.SystemError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else 'Do Nothing.
             End Select
@@ -346,7 +346,7 @@ Public Class clsCreditorPaymentsLines
 
             dtsCreditorPaymentsLines = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsCreditorPaymentsLines)
-                Case TrueFalseErrorType.NoError
+                Case TrueFalseErrorType.False
                     'We have a valid dataset, so enumerate through and 
                     'populate the cls_FMS_CreditorPaymentsLines object array.
                     With dtsCreditorPaymentsLines
@@ -360,7 +360,7 @@ Public Class clsCreditorPaymentsLines
                             typCreditorPaymentsLines(typCreditorPaymentsLines.Length - 1) = clsCreditorPaymentsLines.Populate_FMS_CreditorPaymentsLines(dtsCreditorPaymentsLines, typConnection, intRecord)
                         Next intRecord
                     End With
-                Case TrueFalseErrorType.SystemError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else 'Do nothing
             End Select
@@ -398,7 +398,7 @@ Public Class clsCreditorPaymentsLines
 
             dtsCreditorPaymentsLines = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsCreditorPaymentsLines)
-                Case TrueFalseErrorType.NoError
+                Case TrueFalseErrorType.False
                     'We have a valid dataset, so enumerate through and 
                     'populate the cls_FMS_CreditorPaymentsLines object array.
                     With dtsCreditorPaymentsLines
@@ -411,7 +411,7 @@ Public Class clsCreditorPaymentsLines
                             typCreditorPaymentsLines(typCreditorPaymentsLines.Length - 1) = clsCreditorPaymentsLines.Populate_FMS_CreditorPaymentsLines(dtsCreditorPaymentsLines, typConnection, intRecord)
                         Next intRecord
                     End With
-                Case TrueFalseErrorType.SystemError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else 'Do nothing
             End Select

@@ -12,11 +12,11 @@ Public Class clsCreditorTransaction
         Dim typNewCreditorTransaction As New cls_CreditorTransaction
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typNewCreditorTransaction.ID = .Item("ID")
                         typNewCreditorTransaction.TransactionTypeID = .Item("TransactionTypeID")
@@ -268,12 +268,12 @@ Public Class clsCreditorTransaction
             sSQL = GetSQL_CreditorTransaction(typConnection, sSearchClause)
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     GetSQL_UpdateForwardTransactions = "-1"
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     'no transactions forward of the current transaction
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     For i = 0 To dsDataset.Tables(0).Rows.Count - 1
                         typTempTransactionData = Populate_CreditorTransaction(dsDataset, typConnection, i)
                         If typTempTransactionData.RecordDate < typTransaction.RecordDate Then 'i.e. Transactions with earlier record dates than the current txn
@@ -453,13 +453,13 @@ Public Class clsCreditorTransaction
             sSQL = "SELECT SQL_Statement FROM SQL_Statements WHERE Name = 'frmCreditorATBListing'"
             dsStatement = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsStatement)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return dsDataSet
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, "SQL Statement for Creditor ATB not found.", MsgBoxStyle.Critical)
                     Return dsDataSet
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     sSQL = dsStatement.Tables(0).Rows(0)("SQL_Statement").ToString
             End Select
             Dim strSB As New System.Text.StringBuilder(sSQL)
@@ -490,7 +490,7 @@ Public Class clsCreditorTransaction
             sSQL = strSB.ToString
             dsDataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataSet)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return dsDataSet
             End Select
@@ -553,10 +553,10 @@ Public Class clsCreditorTransaction
             With typConnection.dbcConnector
                 dsDataSet = .GetDataSet(GetSQL_MTDMovements(lCreditorID, sPeriod, typConnection))
                 Select Case .DatasetIsEmpty(dsDataSet)
-                    Case TrueFalseErrorType.Error_
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
-                    Case TrueFalseErrorType.True_
-                    Case TrueFalseErrorType.False_
+                    Case TrueFalseErrorType.True
+                    Case TrueFalseErrorType.False
                         With dsDataSet.Tables(0).Rows(lRow)
                             typCreditorMovement.MTDCredits = .Item("MTDCredits")
                             typCreditorMovement.MTDInvoices = .Item("MTDInvoices")
@@ -607,10 +607,10 @@ Public Class clsCreditorTransaction
             With typConnection.dbcConnector
                 dsDataSet = .GetDataSet(GetSQL_OpeningBalance(lCreditorID, sPeriod, typConnection))
                 Select Case .DatasetIsEmpty(dsDataSet)
-                    Case TrueFalseErrorType.Error_
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
-                    Case TrueFalseErrorType.True_
-                    Case TrueFalseErrorType.False_
+                    Case TrueFalseErrorType.True
+                    Case TrueFalseErrorType.False
                         If Not IsDBNull(dsDataSet.Tables(0).Rows(0).Item("OpeningBalance")) Then
                             GetOpeningBalance = dsDataSet.Tables(0).Rows(0).Item("OpeningBalance")
                         End If

@@ -219,7 +219,7 @@ Public Class clsCustOrderBulkPickSlip
             lDefaultValueID = clsParamVar.GetID(typConnection, "PRINT_REQUEST_DOCUMENT_TYPE",
                                                 ePrintReqDocType, CType(4, ManageParameters.ReturnTypes), False)
             sPrinter = clsParamVar.GetValue(typConnection, "SYSTEM_PRINTER",
-                                            ManageParameters.ReturnTypes.Name, lDefaultValueID, CType(15, ManageParameters.ReturnTypes), False, False).Trim
+                                            ManageParameters.ReturnTypes.ID, lDefaultValueID, CType(15, ManageParameters.ReturnTypes), False, False).Trim
             pstSettings.PrinterName = sPrinter
 
             PrintBulkPickSlip(typConnection, lBulkPickSlipID, pstSettings)

@@ -24,7 +24,7 @@ Public Class clsUserPrinterPreferences
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     ' iRow must be inside Rows. An out-of-range index raises an exception,
                     ' which is reported, and the object is still returned.
                     drDataRow = dtsDataset.Tables(0).Rows(iRow)
@@ -34,7 +34,7 @@ Public Class clsUserPrinterPreferences
                     typUserPrinterPreferences.Destination = drDataRow("Destination")
                     ' ToString lets a NULL PrinterName come back as an empty string.
                     typUserPrinterPreferences.PrinterName = drDataRow("PrinterName").ToString
-                Case TrueFalseErrorType.ERROR
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -307,13 +307,13 @@ Public Class clsUserPrinterPreferences
 
             'Check if LIVE_MODE is on(1) or off(0)
             If _iLiveMode = -1 Then
-                _iLiveMode = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.SINGLE_SIMPLE, "LIVE_MODE").FlagField1
+                _iLiveMode = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.Code, "LIVE_MODE").FlagField1
             End If
 
             ' Stored preferences are read only when LIVE_MODE is 1 and the user's
             ' SHOW_PRINTERPREFERENCES default matches the YES description. Otherwise the
             ' caller gets the class defaults: PreviewWindow and an empty printer name.
-            If _iLiveMode = 1 And Val(_typUserDefaults.GetValue("SHOW_PRINTERPREFERENCES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YES, ManageParameters.ReturnTypes.DESC) Then
+            If _iLiveMode = 1 And Val(_typUserDefaults.GetValue("SHOW_PRINTERPREFERENCES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 ' Lookup is for the user currently held by the handler, so one user's choice
                 ' never applies to another.
                 typUserPrinterPreferences = GetUserPrinterPreferences("" & " WHERE ReportItemID = " & lReportItemID & " AND UserID = " & typConnection.chlHandler.UserID, typConnection)
@@ -466,7 +466,7 @@ Public Class clsFieldValidation
             sSql.Append(String.Format(" AND TextField1 = '{0}' ", Replace(txtTextbox.Name, "'", "''")))
             'find data based on the condition
             Dim lstFieldValid As New List(Of ManageParameters.cls_Param)
-            Dim typValidationType As ParamEnum_ValidationType
+            Dim typValidationType As eFieldValidationType
 
             lstFieldValid = clsParamVar.GetParamList_Condition(typConnection, "FIELD_VALIDATION", sSql.ToString())
 
@@ -486,19 +486,19 @@ Public Class clsFieldValidation
                         Dim basetxt As BaseTextBox
                         basetxt = DirectCast(txtTextbox, BaseTextBox)
 
-                        typValidationType = CType(clsParamVar.GetEnum(typConnection, "FIELD_VALIDATION_TYPE", prmFieldValid.NumField2, ManageParameters.ReturnTypes.CODE, False), ParamEnum_ValidationType)
+                        typValidationType = CType(clsParamVar.GetEnum(typConnection, "FIELD_VALIDATION_TYPE", prmFieldValid.NumField2, ManageParameters.ReturnTypes.CODE, False), eFieldValidationType)
                         Select Case typValidationType
-                            Case ParamEnum_ValidationType.MAXLENGTH
+                            Case eFieldValidationType.MAXLENGTH
                                 ' MaxLength stops typing past the limit. Text assigned in code
                                 ' is not limited by it, which is why ValidateTextBox checks
                                 ' the length again at save. A value of 0 removes the per-box
                                 ' cap rather than blocking input.
                                 DirectCast(basetxt, Windows.Forms.TextBoxBase).MaxLength = iMaxLength
-                            Case ParamEnum_ValidationType.MINLENGTH
+                            Case eFieldValidationType.MINLENGTH
                                 basetxt.MinLength = iMaxLength
                             ' Nothing can be set up front for NON_NULL. It is only checked
                             ' when saving.
-                            Case ParamEnum_ValidationType.NON_NULL
+                            Case eFieldValidationType.Required
                                 ' handled at save
                         End Select
                         basetxt = Nothing
@@ -542,7 +542,7 @@ Public Class clsFieldValidation
             sSql.Append(String.Format(" AND TextField1 = '{0}' ", Replace(txtTextbox.Name, "'", "''")))
             'find data based on the condition
             Dim lstFieldValid As New List(Of ManageParameters.cls_Param)
-            Dim typValidationType As ParamEnum_ValidationType
+            Dim typValidationType As eFieldValidationType
 
             lstFieldValid = clsParamVar.GetParamList_Condition(typConnection, "FIELD_VALIDATION", sSql.ToString())
 
@@ -563,15 +563,15 @@ Public Class clsFieldValidation
                         Dim basetxt As BaseTextBox
                         basetxt = DirectCast(txtTextbox, BaseTextBox)
 
-                        typValidationType = CType(clsParamVar.GetEnum(typConnection, "FIELD_VALIDATION_TYPE", prmFieldValid.NumField2, ManageParameters.ReturnTypes.CODE, False), ParamEnum_ValidationType)
+                        typValidationType = CType(clsParamVar.GetEnum(typConnection, "FIELD_VALIDATION_TYPE", prmFieldValid.NumField2, ManageParameters.ReturnTypes.CODE, False), eFieldValidationType)
                         Select Case typValidationType
-                            Case ParamEnum_ValidationType.MAXLENGTH
+                            Case eFieldValidationType.MAXLENGTH
                                 ' For example, with NumField3 = 10, an 11-character text fails
                                 ' MAXLENGTH, and a 9-character text fails MINLENGTH.
                                 bSuccess = (txtTextbox.TextLength <= iMaxLength)
-                            Case ParamEnum_ValidationType.MINLENGTH
+                            Case eFieldValidationType.MINLENGTH
                                 bSuccess = (txtTextbox.TextLength >= iMaxLength)
-                            Case ParamEnum_ValidationType.NON_NULL
+                            Case eFieldValidationType.Required
                                 ' Text made only of spaces counts as empty here.
                                 bSuccess = (Not String.IsNullOrWhiteSpace(txtTextbox.Text))
                         End Select

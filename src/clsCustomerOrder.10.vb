@@ -26,7 +26,7 @@ Partial Public Class clsCustomerOrder
     ''' <returns>True if the allocation ran successfully, otherwise False</returns>
     Public Shared Function PopulateAllocationsAndStatus(ByVal typCustomerOrder As cls_CustomerOrder, ByVal typConnection As clsConnectionVars) As Boolean
         Try
-            Dim typProductWarehouse As clsProductWarehouse = Nothing
+            Dim typProductWarehouse As cls_WMS_ProdWH = Nothing
             Dim lProductUOMID As Long
             Dim decAvailableStock As Decimal, decAllocatetoThisLine As Decimal
             Dim decSOHAlreadyAllocatedToCustomerOrders As Decimal, decSOHQtyPickable As Decimal, decBatchGradedSOHQtyPickable As Decimal, decTotalSOHQtyPickable As Decimal
@@ -252,7 +252,7 @@ Partial Public Class clsCustomerOrder
             Dim bContainsInvalidProductException As Boolean
             ' The exception type ID comes from the parameter's description through Val, so
             ' non-numeric text yields 0.
-            Dim lInvalidProductCodeTypeImportID As Long = Val(clsParamVar.GetValue(typConnection, "CUSTOMER_ORDER_IMPORT_EXCEPTION_TYPE", ManageParameters.ReturnTypes.Desc, "INVALID_PRODUCT_CODE"))
+            Dim lInvalidProductCodeTypeImportID As Long = Val(clsParamVar.GetValue(typConnection, "CUSTOMER_ORDER_IMPORT_EXCEPTION_TYPE", ManageParameters.ReturnTypes.Code, "INVALID_PRODUCT_CODE"))
             ' An unsaved order (ID below 1) is judged from its in-memory exceptions instead of the
             ' database.
             If lCustomerOrderID < 1 AndAlso typCustomerOrder IsNot Nothing Then
@@ -320,7 +320,7 @@ Partial Public Class clsCustomerOrder
     ''' </summary>
     Public Shared Function DoesOrderHaveSufficientStock(typCustomerOrder As cls_CustomerOrder, ByRef typShortLine As cls_CustomerOrderLine, typConnection As clsConnectionVars) As Boolean
         Try
-            Dim typProductWarehouse As clsProductWarehouse = Nothing
+            Dim typProductWarehouse As cls_WMS_ProdWH = Nothing
             Dim lProductUOMID As Long
             Dim decAvailableStock As Decimal
             Dim decSOHAlreadyAllocatedToCustomerOrders As Decimal, decSOHQtyPickable As Decimal, decBatchGradedSOHQtyPickable As Decimal, decTotalSOHQtyPickable As Decimal

@@ -239,9 +239,9 @@ Partial Public Class clsCustomerOrder
             Dim sStatusName As String = ""
 
             If _lLockTypeID = 0 Then
-                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.SearchParam_Code,
-                                                                    enumParamTypes.RECORD_LOCK_TYPE,
-                                                                    ManageParameters.SearchParam_SortByTypes.SearchParam_SortByCode)
+                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                    eRecordLockType.SalesOrder,
+                                                                    ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
 
@@ -258,7 +258,7 @@ Partial Public Class clsCustomerOrder
             sSQL = clsCustomerOrderLine.GetSQL_RollbackCommitments(typCustomerOrder.ID, False, 0, typConnection, True, False, False)
             blnCommitResult = typConnection.dbcConnector.ExecTransaction(sSQL)
 
-            sSQL = "UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", clsCustomerOrder.enumCustomerOrderPhysicalStatus.Merged)
+            sSQL = "UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", ICS_Enums.enumCustomerOrderPhysicalStatus.Merged)
             ' Uses the database server's clock, not the client's.
             sSQL &= ", LastUpdated = Getdate() "
             sSQL &= " WHERE ID = " & typCustomerOrder.ID
@@ -335,7 +335,7 @@ Partial Public Class clsCustomerOrder
 
                     ' The pallet despatch document prints only when the client preference equals
                     ' the Yes code and the order has at least one package.
-                    If clsClientPreferences.GetClientPrefDefaultID("PRINT_PALLET_DESPATCH_DOC", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ReturnTypeCode) Then
+                    If clsClientPreferences.GetClientPrefDefaultID("PRINT_PALLET_DESPATCH_DOC", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                         Dim lstPackages As List(Of cls_CustomerOrderPackage) = clsCustomerOrderPackage.GetCustomerOrderPackage(.ID, typConnection)
                         If lstPackages.Count > 0 Then
                             clsCommonFunctions.GenericPrintICSForm(typConnection, enumICSFormsReportItem.WMS_PalletDespatchDocument, "CustomerOrderID", .ID, Nothing, enumICSFormsOutputDestination.Unknown, 1)

@@ -50,7 +50,7 @@ Partial Public Class clsCustomerOrder
 
             ' Merging applies only while the order is at open pick tickets or exception. Any
             ' other physical status returns True unchanged.
-            lngPhysicalStatusID = clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", typCustomerOrder.OperationalStatusID, DBConnector.ManageParameters.ReturnTypes.Value, False)
+            lngPhysicalStatusID = clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", typCustomerOrder.OperationalStatusID, ManageParameters.ReturnTypes.Value, False)
 
             Select Case lngPhysicalStatusID
                 Case CInt(eCustOrdPhysicalStatus.OpenPickTickets), _
@@ -72,8 +72,8 @@ Partial Public Class clsCustomerOrder
 
             ' The IN list uses the same two statuses, so only back orders still open for
             ' picking, or in exception, are merged.
-            strSQL &= CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CInt(eCustOrdPhysicalStatus.OpenPickTickets), DBConnector.ManageParameters.ReturnTypes.Value, False))
-            strSQL &= ", " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CInt(eCustOrdPhysicalStatus.Exception), DBConnector.ManageParameters.ReturnTypes.Value, False))
+            strSQL &= CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CInt(eCustOrdPhysicalStatus.OpenPickTickets), ManageParameters.ReturnTypes.Value, False))
+            strSQL &= ", " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CInt(eCustOrdPhysicalStatus.Exception), ManageParameters.ReturnTypes.Value, False))
 
             strSQL &= " ) " & "AND DestinationID = " & CStr(typCustomerOrder.DestinationID) & " " & _
                                 "AND WarehouseID = " & CStr(typCustomerOrder.WarehouseID) & " " & _
@@ -88,12 +88,12 @@ Partial Public Class clsCustomerOrder
             ' A query error reports and returns False. An empty result means there is nothing
             ' to merge, which counts as success.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsOrders)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     Return True
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
             End Select
 
             'We have orders to merge
@@ -342,7 +342,7 @@ Partial Public Class clsCustomerOrder
 
                         ' Only a default warehouse number whose telephone type code is 0
                         ' becomes the sender number.
-                        If clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE", DBConnector.ManageParameters.ReturnTypes.ID, typTelephone.TelephoneTypeID, DBConnector.ManageParameters.ReturnTypes.Code, False, False) = 0 Then
+                        If clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE", ManageParameters.ReturnTypes.ID, typTelephone.TelephoneTypeID, ManageParameters.ReturnTypes.Code, False, False) = 0 Then
                             .SenderTelephoneNo = typTelephone.TelephoneNo
                         End If
 
@@ -351,7 +351,7 @@ Partial Public Class clsCustomerOrder
 
                 'A warehouse has a single telephone record so set is as the sender telephone no - TKT19099
                 If .ReceiverTelephoneNo = "" AndAlso typWarehouse.TelephoneNos.Length = 1 Then
-                    If clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE", DBConnector.ManageParameters.ReturnTypes.ID, typWarehouse.TelephoneNos(0).TelephoneTypeID, DBConnector.ManageParameters.ReturnTypes.Code, False, False) = 0 Then
+                    If clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE", ManageParameters.ReturnTypes.ID, typWarehouse.TelephoneNos(0).TelephoneTypeID, ManageParameters.ReturnTypes.Code, False, False) = 0 Then
                         .SenderTelephoneNo = typWarehouse.TelephoneNos(0).TelephoneNo
                     End If
                 End If
@@ -368,8 +368,8 @@ Partial Public Class clsCustomerOrder
                 ' Statuses are set only on a new consignment. An update keeps the statuses it
                 ' already has.
                 If typConsignment.ID = 0 Then
-                    .PhysicalStatusID = CLng(Val(clsConsignmentStatusVar.GetValue(eConsignOperStatus.Confirmed, DBConnector.ManageParameters.ReturnTypes.ID, typConnection)))
-                    .FinancialStatusID = CLng(Val(clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Entered, DBConnector.ManageParameters.ReturnTypes.ID, typConnection)))
+                    .PhysicalStatusID = CLng(Val(clsConsignmentStatusVar.GetValue(eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.ID, typConnection)))
+                    .FinancialStatusID = CLng(Val(clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Entered, ManageParameters.ReturnTypes.ID, typConnection)))
                 End If
 
                 .Instructions = typCustomerOrder.Instructions
@@ -390,7 +390,7 @@ Partial Public Class clsCustomerOrder
                 .IsSpecialRequirements = typCustomerOrder.SpecialRequirements
 
                 ' always set phystatus to confirmed!
-                ._PhysicalStatusValue = ICS_Enums.eConsignOperStatus.Confirmed
+                ._PhysicalStatusValue = eConsignOperStatus.Confirmed
 
 
                 'Customer order joined to consignment
@@ -479,7 +479,7 @@ Partial Public Class clsCustomerOrder
                     typConsignment.ConsignmentLines = New cls_TMS_ConsignmentLine() {}
                     ' With no lines, the physical status drops to Entered, although the status
                     ' value set above stays Confirmed.
-                    typConsignment.PhysicalStatusID = CLng(Val(clsConsignmentStatusVar.GetValue(eConsignOperStatus.Entered, DBConnector.ManageParameters.ReturnTypes.ID, typConnection)))
+                    typConsignment.PhysicalStatusID = CLng(Val(clsConsignmentStatusVar.GetValue(eConsignOperStatus.Entered, ManageParameters.ReturnTypes.ID, typConnection)))
                 End If
             End If
 
@@ -585,7 +585,7 @@ Partial Public Class clsCustomerOrder
                     ' the order charge's SERVICE_CODE parameter. Order charges without one (0)
                     ' are skipped.
                     Dim lngServiceCodeID As Long = CLng(Val(clsParamVar.GetValue(typConnection, "SERVICE_CODE", ManageParameters.ReturnTypes.ID,
-                                                                     typCustomerOrderExtraCharges.ChargeID, ManageParameters.ReturnTypes.SecondValue, False, False)))
+                                                                     typCustomerOrderExtraCharges.ChargeID, ManageParameters.ReturnTypes.NumField1, False, False)))
 
                     'Only adding the message relevant extra charges issue-0003078
                     If lngServiceCodeID > 0 Then

@@ -3,7 +3,7 @@ Imports CentralHandlerLibrary.CentralHandlerLibrary
 Imports System.Data.SqlClient
 Imports System.Reflection
 Imports Winsock.Winsock
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports ICS_Grid.ICSGrid
 Imports ICS_Security.ICS_Security.clsSecurityVar
 Imports CommonLibrary.clsCommonFunction
@@ -55,7 +55,7 @@ Partial Public Class clsCustomerOrder
             Dim intCalcPSQtyShipProdUOMType As Long
             Dim intCalcPSQtyShipProdUOMID As Long
 
-            intShipUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.Shipment, ManageParameters.SearchParam_SortByTypes.ParamID)
+            intShipUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.Shipment, ManageParameters.SearchParam_SortByTypes.ID)
 
             ' Hide is checked only when the shipping UOM is used, and mandatory only when it is
             ' also hidden.
@@ -71,14 +71,14 @@ Partial Public Class clsCustomerOrder
 
             If typCustOrderDefs.GetValue_DefaultValue("POPULATE_PALLET_SPACES") = clsYesNoVar.Yes(typConnection) Then
                 intCalcPalletSpaces = True
-                intProductUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.ProductPallets, ManageParameters.SearchParam_SortByTypes.ParamID)
-                intPalletSpaceUOMID = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.Description, intProductUOMType, ManageParameters.SearchParam_SortByTypes.ParamID)
+                intProductUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.ProductPallets, ManageParameters.SearchParam_SortByTypes.ID)
+                intPalletSpaceUOMID = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.Description, intProductUOMType, ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             If typCustOrderDefs.GetValue_DefaultValue("CALC_PALLET_SPACES_QTY_SHIPPED") = clsYesNoVar.Yes(typConnection) Then
                 intCalcPallSpacesQtyShip = True
-                intCalcPSQtyShipProdUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.Base, ManageParameters.SearchParam_SortByTypes.ParamID)
-                intCalcPSQtyShipProdUOMID = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.Description, intCalcPSQtyShipProdUOMType, ManageParameters.SearchParam_SortByTypes.ParamID)
+                intCalcPSQtyShipProdUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.Base, ManageParameters.SearchParam_SortByTypes.ID)
+                intCalcPSQtyShipProdUOMID = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.Description, intCalcPSQtyShipProdUOMType, ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             typConsignment.ConsignmentLines = clsConsignmentLine.GetConsignmentLines(typConsignment.ID, typConnection)
@@ -95,7 +95,7 @@ Partial Public Class clsCustomerOrder
 
             ' A DG line takes the freight type ID of BREAKBULK. When that lookup returns 0, the
             ' consignment's own freight type is used.
-            intFreightType = CInt(typConnection.prmParameters.GetNumericValue("FREIGHT_TYPE", ManageParameters.ReturnTypes.TextAtID, "BREAKBULK", ManageParameters.ReturnTypes.ID, False))
+            intFreightType = CInt(clsParamVar.GetNumericValue(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.Code, "BREAKBULK", ManageParameters.ReturnTypes.ID, False))
             If intFreightType = 0 Then intFreightType = typConsignment.FreightTypeID
 
             For intCnt = 0 To typCustomerOrder.CustomerOrderLines.Count - 1
@@ -114,7 +114,7 @@ Partial Public Class clsCustomerOrder
                         ' uses shipped plus back order. Any other status uses what is still
                         ' outstanding, for example 10 ordered minus 4 shipped gives 6. When
                         ' nothing is outstanding, QtyOrdered is used without rounding down.
-                        Select Case typConnection.prmParameters.GetEnum("CUSTOMER_ORDER_PHYSICAL_STATUS", typCustomerOrder.OperationalStatusID, ManageParameters.ParamSearchReturnTypes.ID, False)
+                        Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", typCustomerOrder.OperationalStatusID, ManageParameters.ParamSearchReturnTypes.ID, False)
                             Case clsParamVar.CustomerOrderPhysicalStatuses.INTRANSIT, clsParamVar.CustomerOrderPhysicalStatuses.COMPOSING, clsParamVar.CustomerOrderPhysicalStatuses.CHECKING
                                 decItemQty = Math.Floor(.QtyOrdered)
                             Case clsParamVar.CustomerOrderPhysicalStatuses.READYFORDESPATCH
@@ -126,10 +126,10 @@ Partial Public Class clsCustomerOrder
                                     decItemQty = .QtyOrdered
                                 End If
                         End Select
-                        If .ProductUOMConvQty > 0 Then
+                        If ._ProductUOMConvQty > 0 Then
                             ' Base quantity is the item quantity times the product UOM conversion,
                             ' rounded down, so 6 items at 12 per item gives 72.
-                            decBaseItemQty = Math.Floor(decItemQty * .ProductUOMConvQty)
+                            decBaseItemQty = Math.Floor(decItemQty * ._ProductUOMConvQty)
                         Else
                             decBaseItemQty = clsUnitOfMeasure.GetStockOnHandUOMQty(.ProductUOMID, decItemQty, typConnection)
                         End If
@@ -296,7 +296,7 @@ Partial Public Class clsCustomerOrder
                                 If intSubConIndicator Then
                                     ' The customer identifier is set on the consignment before
                                     ' GenerateBarcode receives it.
-                                    typConsignment._SubContractor._CustomerIdentifier = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_CHARGE_ACCOUNTS", ManageParameters.ReturnTypes.ID, typCustomerOrder.SubcontractorChargeAccountID, ManageParameters.ReturnTypes.DescriptionExtra, False)
+                                    typConsignment._SubContractor._CustomerIdentifier = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_CHARGE_ACCOUNTS", ManageParameters.ReturnTypes.ID, typCustomerOrder.SubcontractorChargeAccountID, ManageParameters.ReturnTypes.Description, False)
                                     objConsignmentItemLine.Barcode = clsConsignmentBarcode.GenerateBarcode(typConsignment, objConsignmentItemLine, intItemNo, typConnection, enmConsignBarcodeFormat, objConsignmentItemLine.ArticleNumber, objConsignmentItemLine.Barcode2D)
                                 Else
                                     objConsignmentItemLine.Barcode = clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(typConsignment, intItemNo, objConsignmentItemLine.CustomerOrderLineID, typConnection)
@@ -311,7 +311,7 @@ Partial Public Class clsCustomerOrder
                                         objConsignmentItemLine._TrackingLocationTypeID = objConsignmentLine.CNItemLines(0)._TrackingLocationTypeID
                                     Else
                                         objConsignmentItemLine._TrackingLocationID = typConsignment.PickupDepotID
-                                        objConsignmentItemLine._TrackingLocationTypeID = typConnection.prmParameters.GetParamID("TRACKING_LOCATION", ManageParameters.SearchParam_Types.Description, ManageParameters.TrackingLocationTypes.Depot, ManageParameters.SearchParam_SortByTypes.ParamID)
+                                        objConsignmentItemLine._TrackingLocationTypeID = typConnection.prmParameters.GetParamID("TRACKING_LOCATION", ManageParameters.SearchParam_Types.Description, ManageParameters.TrackingLocationTypes.Depot, ManageParameters.SearchParam_SortByTypes.ID)
                                     End If
                                 End If
 
@@ -466,7 +466,7 @@ Partial Public Class clsCustomerOrder
                                 End If
 
                                 If intSubConIndicator Then
-                                    typConsignment._SubContractor._CustomerIdentifier = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_CHARGE_ACCOUNTS", ManageParameters.ReturnTypes.ID, typCustomerOrder.SubcontractorChargeAccountID, ManageParameters.ReturnTypes.DescriptionExtra, False)
+                                    typConsignment._SubContractor._CustomerIdentifier = clsParamVar.GetValue(typConnection, "SUBCONTRACTOR_CHARGE_ACCOUNTS", ManageParameters.ReturnTypes.ID, typCustomerOrder.SubcontractorChargeAccountID, ManageParameters.ReturnTypes.Description, False)
                                     objConsignmentItemLine.Barcode = clsConsignmentBarcode.GenerateBarcode(typConsignment, objConsignmentItemLine, intItemNo, typConnection, enmConsignBarcodeFormat, objConsignmentItemLine.ArticleNumber, objConsignmentItemLine.Barcode2D)
                                 Else
                                     objConsignmentItemLine.Barcode = clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(typConsignment, intItemNo, objConsignmentItemLine.CustomerOrderLineID, typConnection)
@@ -478,7 +478,7 @@ Partial Public Class clsCustomerOrder
                                         objConsignmentItemLine._TrackingLocationTypeID = objConsignmentLine.CNItemLines(0)._TrackingLocationTypeID
                                     Else
                                         objConsignmentItemLine._TrackingLocationID = typConsignment.PickupDepotID
-                                        objConsignmentItemLine._TrackingLocationTypeID = typConnection.prmParameters.GetParamID("TRACKING_LOCATION", ManageParameters.SearchParam_Types.Description, ManageParameters.TrackingLocationTypes.Depot, ManageParameters.SearchParam_SortByTypes.ParamID)
+                                        objConsignmentItemLine._TrackingLocationTypeID = typConnection.prmParameters.GetParamID("TRACKING_LOCATION", ManageParameters.SearchParam_Types.Description, ManageParameters.TrackingLocationTypes.Depot, ManageParameters.SearchParam_SortByTypes.ID)
                                     End If
                                 End If
 
@@ -557,8 +557,8 @@ Partial Public Class clsCustomerOrder
             Dim intBackOrderStatusID As Long
             Dim intBackOrderFinStatusID As Long
 
-            intBackOrderStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.Description, clsParamVar.CustomerOrderPhysicalStatuses.INTRANSIT, ManageParameters.SearchParam_SortByTypes.ParamID)
-            intBackOrderFinStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.Description, clsParamVar.CustomerOrderFinancialStatuses.INTRANSIT, ManageParameters.SearchParam_SortByTypes.ParamID)
+            intBackOrderStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.Description, clsParamVar.CustomerOrderPhysicalStatuses.INTRANSIT, ManageParameters.SearchParam_SortByTypes.ID)
+            intBackOrderFinStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.Description, clsParamVar.CustomerOrderFinancialStatuses.INTRANSIT, ManageParameters.SearchParam_SortByTypes.ID)
 
             objCustOrder = typCustomerOrder.Clone(typConnection)
 

@@ -320,9 +320,9 @@ Partial Public Class clsCustomerOrder
             ' Get the Charge Type features for the Charge Type ID
             Dim strFeatures As String = clsParamVar.GetValue(typConnection,
                                                 "CHARGE_TYPE_FEATURES",
-                                                ManageParameters.ReturnTypes.pvsCode,
+                                                ManageParameters.ReturnTypes.ID,
                                                 typCustomerOrder.ChargeTypeID,
-                                                ManageParameters.ReturnTypes.pvsValue1,
+                                                ManageParameters.ReturnTypes.Value,
                                                 False,
                                                 False).ToString
             ' Val reads only the leading numeric part of the parameter value. "12;X" gives 12, and

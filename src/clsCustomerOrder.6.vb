@@ -14,7 +14,7 @@ Partial Public Class clsCustomerOrder
     ''' The WHERE also requires the current FinancialStatusID to equal eExistStatus, so the
     ''' update changes nothing if the order has already moved to another status.
     ''' </summary>
-    Public Shared Function GetSQL_Update_CustomerOrderFinStatus(ByVal lCustomerOrderID As Long, _
+    Public Overloads Shared Function GetSQL_Update_CustomerOrderFinStatus(ByVal lCustomerOrderID As Long, _
                                                               ByVal eStatus As eCustOrdFinancialStatus, _
                                                               ByVal eExistStatus As eCustOrdFinancialStatus, _
                                                               ByVal typConnection As clsConnectionVars) As String
@@ -22,9 +22,9 @@ Partial Public Class clsCustomerOrder
         Dim mstrSQLQuery As String = ""
         Try
 
-            mstrSQLQuery = "UPDATE CustomerOrder SET FinancialStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", eStatus, ManageParameters.ReturnTypes.EnumID, False)
+            mstrSQLQuery = "UPDATE CustomerOrder SET FinancialStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", eStatus, ManageParameters.ReturnTypes.NumField1, False)
             mstrSQLQuery &= " WHERE ID = " & lCustomerOrderID
-            mstrSQLQuery &= " AND FinancialStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", eExistStatus, ManageParameters.ReturnTypes.EnumID, False)
+            mstrSQLQuery &= " AND FinancialStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", eExistStatus, ManageParameters.ReturnTypes.NumField1, False)
 
         Catch ex As Exception
             ' On failure the returned text is a call to LogCriticalError instead of a partial
@@ -116,7 +116,7 @@ Partial Public Class clsCustomerOrder
         Try
             Dim strSQL As String = ""
 
-            Dim lStatusID As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.EnumID, False)
+            Dim lStatusID As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.NumField1, False)
             ' A value below 1 means the parameter lookup found no ID, so no update is issued
             ' and False is returned.
             If lStatusID < 1 Then
@@ -228,7 +228,7 @@ Partial Public Class clsCustomerOrder
             End If
             strSQL &= ", LastUpdated = GetDate() WHERE ID IN(" & String.Join(",", lstCustomerOrderID) & ")"
             'Using the physical status instead of BulkPickSlipID to avoid the risk of either updating a bulk pick or customer order if they're 'diffrent' 
-            strSQL &= " AND OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Awaiting_Picking, ManageParameters.ReturnTypes.EnumID, False)
+            strSQL &= " AND OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Awaiting_Picking, ManageParameters.ReturnTypes.NumField1, False)
             If Not bIsAssignedToSecurity Then
                 strSQL &= " AND AssignedToID = 0"
             End If
@@ -258,7 +258,7 @@ Partial Public Class clsCustomerOrder
                 strSQL &= " AssignedToID = " & lUserID & vbNewLine
             End If
             strSQL &= ", LastUpdated = GetDate() WHERE ID IN(" & String.Join(",", lstCustomerOrderID) & ")" & vbNewLine
-            strSQL &= " AND OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Awaiting_Picking, ManageParameters.ReturnTypes.EnumID, False) & vbNewLine
+            strSQL &= " AND OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Awaiting_Picking, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
 
         Catch ex As Exception
             strSQL = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
@@ -395,10 +395,10 @@ Partial Public Class clsCustomerOrder
                 typBulkPick = clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(typCustomerOrder.BulkPickSlipID, typConnection)
 
                 'If allocated to a user and is not in unallocated state
-                If typBulkPick.AssignedToID > 0 And typBulkPick.StatusID <> clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 5, ManageParameters.ReturnTypes.EnumID, False) Then
+                If typBulkPick.AssignedToID > 0 And typBulkPick.StatusID <> clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 5, ManageParameters.ReturnTypes.NumField1, False) Then
                     'Tell user to unallocate from operative first....
-                    Dim typUser As cls_User
-                    typUser = clsUser.GetUser(typBulkPick.AssignedToID)
+                    Dim typUser As ICS_Security.cls_User
+                    typUser = ICS_Security.clsUser.GetUser(typBulkPick.AssignedToID)
                     strReturnMessage = typConnection.chlHandler.GetMLMessage("CancelCustomerOrder_4", {typBulkPick.SlipNumber, typUser.Username})
                     Return strReturnMessage
                 End If
@@ -423,7 +423,7 @@ Partial Public Class clsCustomerOrder
             ' The ID is looked up on first use only, and later calls reuse the cached value.
             If _lCancelledFinStatusID = 0 Then
                 _lCancelledFinStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_FINANCIAL_STATUS",
-                                                                                    ManageParameters.SearchParam_Types.ID_2,
+                                                                                    ManageParameters.SearchParam_Types.NumField1,
                                                                                     eCustOrdFinancialStatus.Cancelled_not_paid,
                                                                                     ManageParameters.SearchParam_SortByTypes.Code)
             End If
@@ -486,7 +486,7 @@ Partial Public Class clsCustomerOrder
             ' cancelling transactions. The 5 case first rolls back commitments with the second
             ' argument True, then posts cancelling transactions with the third argument True.
             ' Every other status only rolls back commitments and posts no stock transactions.
-            Select Case Val(clsCustomerOrderPhysicalStatusVariables.GetStatus(typCustomerOrder.OperationalStatusID, ReturnTypes.EnumID, typConnection))
+            Select Case Val(clsCustomerOrderPhysicalStatusVariables.GetStatus(typCustomerOrder.OperationalStatusID, ReturnTypes.ID, typConnection))
                 Case 6, 7, 9
                     'Create cancelling transactions
                     If bSuccess Then
@@ -549,7 +549,7 @@ Partial Public Class clsCustomerOrder
                 'Check status of Cosignment... must be cancelled as well
                 strSQL = "SELECT ID, FinancialStatusID, PhysicalStatusID FROM TMS_Consignment WHERE CustomerOrderID = " & lCustomerOrderID
                 strSQL &= " AND PhysicalStatusID <> " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", -1,
-                                                          ManageParameters.ReturnTypes.EnumID, False)
+                                                          ManageParameters.ReturnTypes.NumField1, False)
 
                 dsData = typConnection.dbcConnector.GetDataSet(strSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
@@ -557,19 +557,19 @@ Partial Public Class clsCustomerOrder
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name,
                                                              typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Case DBConnector.TrueFalseErrorType.False
-                        Select Case CType(clsParamVar.GetEnum(typConnection, "CONSIGN_FIN_STATUS", CLng(dsData.Tables(0).Rows(0).Item("FinancialStatusID")), ManageParameters.ReturnTypes.EnumID, False), eConsignFinStatus)
+                        Select Case CType(clsParamVar.GetEnum(typConnection, "CONSIGN_FIN_STATUS", CLng(dsData.Tables(0).Rows(0).Item("FinancialStatusID")), ManageParameters.ReturnTypes.NumField1, False), eConsignFinStatus)
                             'cancel the consignment if order is cancelled and the Consignment has not been invoiced (>3)
                             'If the Sales invoice has been created then this M&S process has to mark the note as Cancelled NOT deleted.......
                             'as the cancelling of the sales invoice has to be tied into the M&S process.
                             Case eConsignFinStatus.Cancelled, eConsignFinStatus.Entered, eConsignFinStatus.Priced
                                 Dim eConsignOperStatusID As eConsignOperStatus
-                                Select Case CType(clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", CLng(dsData.Tables(0).Rows(0).Item("PhysicalStatusID")), ManageParameters.ReturnTypes.EnumID, False), eConsignOperStatus)
+                                Select Case CType(clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", CLng(dsData.Tables(0).Rows(0).Item("PhysicalStatusID")), ManageParameters.ReturnTypes.NumField1, False), eConsignOperStatus)
                                     ' These three physical statuses all become AccountingOnly,
                                     ' and any other status keeps its current value.
                                     Case eConsignOperStatus.AccountingOnly, eConsignOperStatus.DocCreated, eConsignOperStatus.Picked
                                         eConsignOperStatusID = eConsignOperStatus.AccountingOnly
                                     Case Else
-                                        eConsignOperStatusID = CType(clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", CLng(dsData.Tables(0).Rows(0).Item("PhysicalStatusID")), ManageParameters.ReturnTypes.EnumID, False), eConsignOperStatus)
+                                        eConsignOperStatusID = CType(clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", CLng(dsData.Tables(0).Rows(0).Item("PhysicalStatusID")), ManageParameters.ReturnTypes.NumField1, False), eConsignOperStatus)
                                 End Select
                                 bSuccess = clsConsignment.UpdateConsigmmentStatus(CLng(dsData.Tables(0).Rows(0).Item("ID")), eConsignOperStatusID, typConnection, CType(99, eConsignFinStatus), True, False, DateTime.MinValue)
 

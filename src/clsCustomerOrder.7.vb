@@ -124,9 +124,9 @@ Partial Public Class clsCustomerOrder
             ' IsEmpty leaves bOutstandingOrder False. Errors sets blnReturn False, so every later
             ' step guarded by blnReturn is skipped.
             Select Case thrEmptyReturn
-                Case TrueFalseErrorType.HasRecords
+                Case TrueFalseErrorType.False
                     bOutstandingOrder = True
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     With typConnection
                         .chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End With
@@ -137,7 +137,7 @@ Partial Public Class clsCustomerOrder
             Dim dtsCustLines As DataSet = clsCustomerOrderLine.GetCustomerLines(typCustomerOrder, typConnection)
             ' This line snapshot is taken before any line is reset. CheckAvailStock reads
             ' QtyOrdered, AvailQty and ID from it.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsCustLines) = TrueFalseErrorType.Errors Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsCustLines) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return False
             End If
@@ -224,9 +224,9 @@ Partial Public Class clsCustomerOrder
                 ' the order's dispatch bin, PickJobGenerated passes bin 0, and the earlier stages
                 ' pass True as the third argument.
                 If lOrderStatusReverseToID = clsCustomerOrderPhysicalStatusVariables.GetStatusID(eCustOrdPhysicalStatus.Picked, typConnection) Then
-                    strSQL = clsCustomerOrderLine.GetSQL_ReApplyCommittments(typCustomerOrder.ID, typConnection, , True, typCustomerOrder.DispatchBinID)
+                    strSQL = clsCustomerOrderLine.GetSQL_ReApplyCommittments(typCustomerOrder.ID, typConnection, False, True, typCustomerOrder.DispatchBinID)
                 ElseIf lOrderStatusReverseToID = clsCustomerOrderPhysicalStatusVariables.GetStatusID(eCustOrdPhysicalStatus.PickJobGenerated, typConnection) Then
-                    strSQL = clsCustomerOrderLine.GetSQL_ReApplyCommittments(typCustomerOrder.ID, typConnection, , , 0)
+                    strSQL = clsCustomerOrderLine.GetSQL_ReApplyCommittments(typCustomerOrder.ID, typConnection, False, , 0)
                 Else
                     strSQL = clsCustomerOrderLine.GetSQL_ReApplyCommittments(typCustomerOrder.ID, typConnection, True)
                 End If
@@ -327,17 +327,17 @@ Partial Public Class clsCustomerOrder
             Dim strLockDetails As String = ""
 
             Select Case clsRecordLock.CheckLock(CLng(Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", _
-             ManageParameters.SearchParam_Types.ParamGroup, _
+             ManageParameters.SearchParam_Types.NumField1, _
              "33", _
-             ManageParameters.SearchParam_SortByTypes.SortByInternalVal))), _
+             ManageParameters.SearchParam_SortByTypes.ID))), _
              lngCustomerOrdID, False, typConnection, strMessage, strLockDetails, 0)
 
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     Return False
 
                 ' IsEmpty from CheckLock means the record is locked by someone else, so the
                 ' message is shown and reversal is refused.
-                Case TrueFalseErrorType.IsEmpty
+                Case TrueFalseErrorType.True
                     typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, strMessage)
                     Return False
 
@@ -366,7 +366,7 @@ Partial Public Class clsCustomerOrder
 
             'If the order is posted to the finance system, then it connot be reversed..
             If typCustomerOrder.FinancialStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 5, _
-                ManageParameters.ReturnTypes.InternalVal) Then
+                ManageParameters.ReturnTypes.NumField1) Then
 
                 typConnection.chlHandler.MLMsg_Handler("ReverseCustomerOrder_4", MsgBoxStyle.Exclamation, typCustomerOrder.OrderNo & "-" & typCustomerOrder.BackOrderNo)
                 Return False
@@ -374,7 +374,7 @@ Partial Public Class clsCustomerOrder
             End If
 
             If typCustomerOrder.FinancialStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 3, _
-                ManageParameters.ReturnTypes.InternalVal) Then
+                ManageParameters.ReturnTypes.NumField1) Then
 
                 typConnection.chlHandler.MLMsg_Handler("ReverseCustomerOrder_10", MsgBoxStyle.Exclamation, typCustomerOrder.OrderNo & "-" & typCustomerOrder.BackOrderNo)
                 Return False
@@ -391,10 +391,10 @@ Partial Public Class clsCustomerOrder
             Dim dtsOutstandingBO As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsOutstandingBO)
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.HasRecords
+                Case TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("ReverseCustomerOrder_3", MsgBoxStyle.Exclamation, typCustomerOrder.OrderNo & "-" & typCustomerOrder.BackOrderNo)
                     Return False
             End Select
@@ -414,12 +414,12 @@ Partial Public Class clsCustomerOrder
             If typCustomerOrder.DeliveryRequired = YesNoType.Yes Then
                 ' Only checked for orders needing delivery. A consignment in a despatched,
                 ' delivered or in-transit state always blocks reversal.
-                cnnConSignment = clsConsignment.GetConsignment("WHERE CustomerOrderID = " & typCustomerOrder.ID & " AND PhysicalStatusID <> " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", -1, ManageParameters.ReturnTypes.InternalVal), typConnection)
+                cnnConSignment = clsConsignment.GetConsignment("WHERE CustomerOrderID = " & typCustomerOrder.ID & " AND PhysicalStatusID <> " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", -1, ManageParameters.ReturnTypes.NumField1), typConnection)
 
                 'If consignID > 0 then modify the logic to flow for reversing the Order from Transit State
                 If cnnConSignment.ID > 0 Then
 
-                    Select Case clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", cnnConSignment.PhysicalStatusID, ManageParameters.ReturnTypes.InternalVal)
+                    Select Case clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", cnnConSignment.PhysicalStatusID, ManageParameters.ReturnTypes.NumField1)
 
                         Case eConsignOperStatus.Despatched, eConsignOperStatus.Delivered, eConsignOperStatus.InTransit
                             typConnection.chlHandler.MLMsg_Handler("ReverseCustomerOrder_6", MsgBoxStyle.Exclamation)
@@ -429,16 +429,16 @@ Partial Public Class clsCustomerOrder
                     strSQL = "SELECT TOP 1 TMS_Manifest.ID FROM TMS_ManifestLine "
                     strSQL = strSQL & " INNER JOIN TMS_Manifest ON TMS_Manifest.ID = TMS_ManifestLine.ManifestID "
                     strSQL = strSQL & " WHERE ConsignmentID = " & cnnConSignment.ID
-                    strSQL = strSQL & " AND TMS_Manifest.StatusID <> " & clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.InternalVal)
-                    strSQL = strSQL & " AND TMS_ManifestLine.LineStatusID <> " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 10, ManageParameters.ReturnTypes.InternalVal)
+                    strSQL = strSQL & " AND TMS_Manifest.StatusID <> " & clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
+                    strSQL = strSQL & " AND TMS_ManifestLine.LineStatusID <> " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 10, ManageParameters.ReturnTypes.NumField1)
 
                     Dim dtsManifestLines As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsManifestLines)
-                        Case TrueFalseErrorType.Errors
+                        Case TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             Return False
-                        Case TrueFalseErrorType.HasRecords
+                        Case TrueFalseErrorType.False
                             ' When the consignment sits on a manifest line that passes the status
                             ' filters, the client preference decides: Yes refuses outright,
                             ' otherwise the user is asked and No refuses.

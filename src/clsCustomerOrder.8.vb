@@ -59,7 +59,7 @@ Partial Public Class clsCustomerOrder
             sSqlString = sSqlString & " LEFT JOIN [User] ON [User].[ID] = RecordLock.UserID "
             ' The lock type here comes from the same RECORD_LOCK_TYPE lookup that
             ' UnlockCustomerOrder uses, so the locks checked are the ones released there.
-            sSqlString = sSqlString & " WHERE RefTypeID = " & clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", SQL_OC_LookupIDs.ProductGroups, ReturnTypes.Enum_, False)
+            sSqlString = sSqlString & " WHERE RefTypeID = " & clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.SalesOrder, ReturnTypes.NumField1, False)
             ' The list must hold at least one ID, because it is joined straight into the IN
             ' clause.
             sSqlString = sSqlString & " AND ReferenceID IN (" & String.Join(",", lstCustomerOrderIDs) & ")"
@@ -69,7 +69,7 @@ Partial Public Class clsCustomerOrder
             dsCustomerOrders = typConnection.dbcConnector.GetDataSet(sSqlString)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCustomerOrders)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ' False means rows were found, i.e. at least one order is locked. True (no locks)
@@ -160,7 +160,7 @@ Partial Public Class clsCustomerOrder
             typSlip = clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(typOrder.BulkPickSlipID, typConnection)
             ' An assigned slip blocks removal unless it is closed. Closed slips can lose orders
             ' even while still assigned.
-            If typSlip.AssignedToID > 0 And Not typSlip.StatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CustomerOrderPhysicalStatusTypes.CustomerOrderClosed, ReturnTypes.Enum_, False) Then
+            If typSlip.AssignedToID > 0 And Not typSlip.StatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CustomerOrderPhysicalStatusTypes.CustomerOrderClosed, ReturnTypes.NumField1, False) Then
                 Dim typUser As ICS_Security.cls_User = ICS_Security.clsUser.GetUser(typSlip.AssignedToID)
                 typConnection.chlHandler.MLMsg_Handler("CancelCustomerOrder_5", MsgBoxStyle.Exclamation, {typSlip.SlipNumber, typUser.Username})
                 Return False
@@ -226,7 +226,7 @@ Partial Public Class clsCustomerOrder
             Else
                 typSlip = clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(lBulkPickSlipID, typConnection)
                 'ensure the slip is not despatched or assigned
-                Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", typSlip.StatusID, ReturnTypes.Enum_, False)
+                Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", typSlip.StatusID, ReturnTypes.NumField1, False)
                     Case CustomerOrderPhysicalStatusTypes.DespatchConfirmed
                         typConnection.chlHandler.MLMsg_Handler("clsCustomerOrder_7", MsgBoxStyle.Exclamation, {typSlip.SlipNumber})
                         Return False
@@ -457,7 +457,7 @@ Partial Public Class clsCustomerOrder
         Try
             ' For a Long, = Nothing tests for 0, so the lookup repeats until it returns a non-zero
             ' ID. The cached value is shared by all callers, whichever connection first filled it.
-            If _lLockTypeID = Nothing Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.Lookup, SQL_OC_LookupIDs.ProductGroups, SearchParam_SortByTypes.ID)
+            If _lLockTypeID = Nothing Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, eRecordLockType.SalesOrder, SearchParam_SortByTypes.ID)
 
             Call clsRecordLock.UnLockRecord(_lLockTypeID, lCustomerOrderID, typConnection)
 
@@ -497,7 +497,7 @@ Partial Public Class clsCustomerOrder
             ' Statuses not named in the Select are left untouched and stay in the caller's list.
             For Each lngCustomerOrderID As Long In lstCustomerOrderIDs
                 lngCurrentStatus = GetCustomerOrderStatus(lngCustomerOrderID, typConnection2)
-                Select Case clsParamVar.GetEnum(typConnection2, "CUSTOMER_ORDER_PHYSICAL_STATUS", lngCurrentStatus, ReturnTypes.Enum_, False)
+                Select Case clsParamVar.GetEnum(typConnection2, "CUSTOMER_ORDER_PHYSICAL_STATUS", lngCurrentStatus, ReturnTypes.NumField1, False)
                     Case CustomerOrderPhysicalStatusTypes.DespatchConfirmed,
                             CustomerOrderPhysicalStatusTypes.BulkPickAssignedComplete,
                             CustomerOrderPhysicalStatusTypes.PickComplete,
@@ -539,7 +539,7 @@ Partial Public Class clsCustomerOrder
         _bProcessingOrders = False
 
         ' Always Rollback and close
-        If Not typConnection2.dbcConnector Is Nothing AndAlso typConnection2.dbcConnector.ConnectionStatus <> ConnectStatusType.Closed_ Then
+        If Not typConnection2.dbcConnector Is Nothing AndAlso typConnection2.dbcConnector.ConnectionStatus <> ConnectStatusType.Closed Then
             ' Anything on the cloned connection not committed by AutoDespatch is discarded here.
             ' The Nothing check covers a failed clone.
             typConnection2.dbcConnector.RollbackTransaction()

@@ -87,7 +87,7 @@ Partial Public Class clsCustomerOrder
             ' function returns False.
             If dTotalQtysNotAvailable = Decimal.Zero Then
                 typCustomerOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", _
-                                                 ManageParameters.ReturnTypes.TypeFromDesc, ManageParameters.ReturnTypes.IDFromParam, False)
+                                                 ManageParameters.ReturnTypes.Description, ManageParameters.ReturnTypes.NumField1, False)
                 Return UpdateCustomerOrder(typCustomerOrder, False, False, typConnection, False, False)
             End If
         Catch ex As Exception
@@ -236,7 +236,7 @@ Partial Public Class clsCustomerOrder
             strSQL = "SELECT * FROM PDA_RepickQueue ORDER BY ID"
             ds = typConnection.dbcConnector.GetDataSet(strSQL)
             ' Only a query error stops here. An empty queue just skips the loop.
-            If typConnection.dbcConnector.DatasetIsEmpty(ds) = DBCommands.GlobalErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(ds) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Exit Sub
             End If
@@ -305,7 +305,7 @@ Partial Public Class clsCustomerOrder
 
             ds = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBCommands.GlobalErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return Nothing
                 Case TrueFalseErrorType.True
@@ -354,14 +354,14 @@ Partial Public Class clsCustomerOrder
             strSQL &= " LEFT JOIN ProdAltUOM ON ProdAltUOM.ID = CustomerOrderLine.ProductUOMID "
             strSQL &= " INNER JOIN WMS_Principal ON WMS_Principal.ID = CustomerOrder.PrincipalID "
             strSQL &= " WHERE CustomerOrder.OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", _
-                                            ManageParameters.ReturnTypes.TypeFromDesc, ManageParameters.ReturnTypes.IDFromParam, False)
+                                            ManageParameters.ReturnTypes.Description, ManageParameters.ReturnTypes.NumField1, False)
             strSQL &= " AND CustomerOrderBatchDetail.ProdWHBatchBinID = " & lProdWHBatchBinID
 
             strSQL &= " ORDER BY CustomerOrder.DeliveryDate "
 
             ds = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBCommands.GlobalErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                     'nothing to update 

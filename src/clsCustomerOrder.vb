@@ -213,7 +213,7 @@ Partial Public Class clsCustomerOrder
                 Case -1
                     'Error occured
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.cFalse
+                Case TrueFalseErrorType.False
                     'Dataset is not empty
                     lStatus = CType(dsData.Tables(0).Rows(0).Item("OperationalStatusID"), Long)
             End Select
@@ -240,7 +240,7 @@ Partial Public Class clsCustomerOrder
                 Case -1
                     'Error occured
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.cFalse
+                Case TrueFalseErrorType.False
                     'Dataset is not empty
                     sOrderNumber = CType(dsData.Tables(0).Rows(0).Item("OrderNo"), String)
             End Select
@@ -269,7 +269,7 @@ Partial Public Class clsCustomerOrder
 
             ' In carrier mode, shipment details are saved further down and no consignment is
             ' created on save, only on despatch.
-            If clsClientPreferences.GetClientPrefDefaultID("SHOW_CARRIER_TAB", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue) Then
+            If clsClientPreferences.GetClientPrefDefaultID("SHOW_CARRIER_TAB", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 bCarrierMode = True
             End If
 
@@ -291,10 +291,10 @@ Partial Public Class clsCustomerOrder
                 ' clears it afterwards in either case.
                 If typCustomerOrder._CreateConsignmentBeforeDespatch = False Then
                     'create consignment and consignment lines
-                    typCustomerOrder._CreateConsignmentBeforeDespatch = CBool(clsClientPreferences.GetClientPrefDefaultID("ALWAYS_DELIVER_ORDER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue))
+                    typCustomerOrder._CreateConsignmentBeforeDespatch = CBool(clsClientPreferences.GetClientPrefDefaultID("ALWAYS_DELIVER_ORDER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID))
 
-                    If typCustomerOrder.DeliveryRequired = YesNoType.cYes And Not typCustomerOrder._CreateConsignmentBeforeDespatch Then
-                        typCustomerOrder._CreateConsignmentBeforeDespatch = CBool(clsClientPreferences.GetClientPrefDefaultID("CREATE_CONSIGN_ON_SAVE", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue))
+                    If typCustomerOrder.DeliveryRequired = YesNoType.Yes And Not typCustomerOrder._CreateConsignmentBeforeDespatch Then
+                        typCustomerOrder._CreateConsignmentBeforeDespatch = CBool(clsClientPreferences.GetClientPrefDefaultID("CREATE_CONSIGN_ON_SAVE", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID))
                     End If
 
                 End If
@@ -310,7 +310,7 @@ Partial Public Class clsCustomerOrder
 
             If bReturn = True Or bFinancialOnly = True Then
 
-                If bDespatch = True And typCustomerOrder.DeliveryRequired = YesNoType.cYes Then
+                If bDespatch = True And typCustomerOrder.DeliveryRequired = YesNoType.Yes Then
                     typCustomerOrder.OperationalStatusID = clsCustomerOrderPhysicalStatusVariables.GetStatusID(eCustOrdPhysicalStatus.InTransit, typConnection)
                 End If
 
@@ -319,7 +319,7 @@ Partial Public Class clsCustomerOrder
                 ' VB reads this as (OperationalStatusID = GetID(...)) = False, so import
                 ' exceptions are cleared whenever the status differs from the one GetID
                 ' returns, and kept only when it matches.
-                If typCustomerOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 10, ManageParameters.ReturnTypes.cID, False) = False Then
+                If typCustomerOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 10, ManageParameters.ReturnTypes.NumField1, False) = False Then
                     'clears all order import exceptions against this order
                     sSQL &= clsCustomerOrderImportException.GetSQL_Update_CustomerOrderImportExceptions_ClearAllByCustomerOrderID(typCustomerOrder.ID, typConnection) & vbNewLine
                 End If
@@ -347,7 +347,7 @@ Partial Public Class clsCustomerOrder
             ' The comparison against _OrigOperationalStatusID means the pick job audit entry
             ' is written only on the save that moves the status to the one GetID returns.
             If bReturn = True And Not (typCustomerOrder.OperationalStatusID = typCustomerOrder._OrigOperationalStatusID) Then
-                If typCustomerOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.cID, False) Then
+                If typCustomerOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False) Then
 
                     'done this way because the audit log entry may cause the batch reports to fall over if it follows the job creation
                     Call clsAuditLog.AuditLog(EnumAuditLog_SourceName.Customer_Order, EnumAuditLog_Action.Pick_Job_Generated, typCustomerOrder.ID.ToString, "Order No: " & typCustomerOrder.OrderNo & "-" & typCustomerOrder.BackOrderNo, typConnection, True)
@@ -377,7 +377,7 @@ Partial Public Class clsCustomerOrder
             ' The same consignment rules as InsertCustomerOrder apply: delivery orders only,
             ' being despatched or flagged to consign on save, and never when
             ' DELIVERY_REQUIRED_NONTRANSPORT is Yes.
-            If bReturn = True And (bDespatch = True Or typCustomerOrder._CreateConsignmentBeforeDespatch) And typCustomerOrder.DeliveryRequired = YesNoType.cYes And Not (clsClientPreferences.GetClientPrefDefaultID("DELIVERY_REQUIRED_NONTRANSPORT", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue)) Then
+            If bReturn = True And (bDespatch = True Or typCustomerOrder._CreateConsignmentBeforeDespatch) And typCustomerOrder.DeliveryRequired = YesNoType.Yes And Not (clsClientPreferences.GetClientPrefDefaultID("DELIVERY_REQUIRED_NONTRANSPORT", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 bReturn = CreateConsignment(typCustomerOrder, typConnection)
             End If
 
@@ -431,20 +431,20 @@ Partial Public Class clsCustomerOrder
         Try
             Dim sSQL As String = ""
 
-            bUseCommnNo = CBool(clsClientPreferences.GetClientPrefDefaultID("CUSTORD_USE_COMMON_NUMBER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue))
+            bUseCommnNo = CBool(clsClientPreferences.GetClientPrefDefaultID("CUSTORD_USE_COMMON_NUMBER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID))
 
-            If clsClientPreferences.GetClientPrefDefaultID("SHOW_CARRIER_TAB", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue) Then
+            If clsClientPreferences.GetClientPrefDefaultID("SHOW_CARRIER_TAB", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 bCarrierMode = True
             End If
 
             If typCustomerOrder._CreateConsignmentBeforeDespatch = False And bDeliveryNotRequired = False Then
-                typCustomerOrder._CreateConsignmentBeforeDespatch = CBool(clsClientPreferences.GetClientPrefDefaultID("ALWAYS_DELIVER_ORDER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue))
+                typCustomerOrder._CreateConsignmentBeforeDespatch = CBool(clsClientPreferences.GetClientPrefDefaultID("ALWAYS_DELIVER_ORDER", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID))
                 ' Unlike UpdateCustomerOrder, the ALWAYS_DELIVER_ORDER preference here also
                 ' forces DeliveryRequired to Yes. Passing bDeliveryNotRequired skips this
                 ' whole block.
-                If typCustomerOrder._CreateConsignmentBeforeDespatch Then typCustomerOrder.DeliveryRequired = YesNoType.cYes
-                If typCustomerOrder.DeliveryRequired = YesNoType.cYes And Not typCustomerOrder._CreateConsignmentBeforeDespatch Then
-                    typCustomerOrder._CreateConsignmentBeforeDespatch = CBool(clsClientPreferences.GetClientPrefDefaultID("CREATE_CONSIGN_ON_SAVE", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue))
+                If typCustomerOrder._CreateConsignmentBeforeDespatch Then typCustomerOrder.DeliveryRequired = YesNoType.Yes
+                If typCustomerOrder.DeliveryRequired = YesNoType.Yes And Not typCustomerOrder._CreateConsignmentBeforeDespatch Then
+                    typCustomerOrder._CreateConsignmentBeforeDespatch = CBool(clsClientPreferences.GetClientPrefDefaultID("CREATE_CONSIGN_ON_SAVE", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID))
                 End If
             End If
             ' added following logic to when order is shipping without creating the consign. Carrier ticket logic needs the stock allocations made for this order, so for carrier mode we need to create consignment
@@ -489,7 +489,7 @@ Partial Public Class clsCustomerOrder
             End If
 
             If bReturn = True Then
-                If bDespatch = True And typCustomerOrder.DeliveryRequired = YesNoType.cYes Then
+                If bDespatch = True And typCustomerOrder.DeliveryRequired = YesNoType.Yes Then
                     typCustomerOrder.OperationalStatusID = clsCustomerOrderPhysicalStatusVariables.GetStatusID(eCustOrdPhysicalStatus.InTransit, typConnection)
                 End If
 
@@ -522,7 +522,7 @@ Partial Public Class clsCustomerOrder
 
             End If
 
-            If clsClientPreferences.GetClientPrefDefaultID("SHOW_CARRIER_TAB", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue) Then
+            If clsClientPreferences.GetClientPrefDefaultID("SHOW_CARRIER_TAB", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
 
                 If bReturn = True Then
                     bReturn = clsCustomerOrderShipmentDetail.SaveOrderShipmentDetails(typCustomerOrder, typConnection)
@@ -565,7 +565,7 @@ Partial Public Class clsCustomerOrder
 
                     dsLastRecord = typConnection.dbcConnector.GetDataSet(sSQL)
 
-                    If typConnection.dbcConnector.DatasetIsEmpty(dsLastRecord) = TrueFalseErrorType.cFalse Then
+                    If typConnection.dbcConnector.DatasetIsEmpty(dsLastRecord) = TrueFalseErrorType.False Then
                         typCustomerOrder.OrderNo = dsLastRecord.Tables(0).Rows(0).Item("OrderNo").ToString
                     End If
 
@@ -583,7 +583,7 @@ Partial Public Class clsCustomerOrder
                     ' the order with the stored OrderNo on it.
                     dsLastRecord = typConnection.dbcConnector.GetDataSet(sSQL)
 
-                    If typConnection.dbcConnector.DatasetIsEmpty(dsLastRecord) = TrueFalseErrorType.cFalse Then
+                    If typConnection.dbcConnector.DatasetIsEmpty(dsLastRecord) = TrueFalseErrorType.False Then
                         typCustomerOrder.OrderNo = dsLastRecord.Tables(0).Rows(0).Item("OrderNo").ToString
                     End If
 
@@ -597,7 +597,7 @@ Partial Public Class clsCustomerOrder
             ' flagged to consign on save, and never when DELIVERY_REQUIRED_NONTRANSPORT is
             ' Yes. Carrier mode has already cleared the flag, so in that mode only despatch
             ' creates one.
-            If bReturn = True And (bDespatch = True Or typCustomerOrder._CreateConsignmentBeforeDespatch) And typCustomerOrder.DeliveryRequired = YesNoType.cYes And Not (clsClientPreferences.GetClientPrefDefaultID("DELIVERY_REQUIRED_NONTRANSPORT", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.cYes, ManageParameters.ReturnTypes.cValue)) Then
+            If bReturn = True And (bDespatch = True Or typCustomerOrder._CreateConsignmentBeforeDespatch) And typCustomerOrder.DeliveryRequired = YesNoType.Yes And Not (clsClientPreferences.GetClientPrefDefaultID("DELIVERY_REQUIRED_NONTRANSPORT", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 bReturn = CreateConsignment(typCustomerOrder, typConnection)
             End If
 

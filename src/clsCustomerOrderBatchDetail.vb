@@ -301,8 +301,8 @@ Public Class clsCustomerOrderBatchDetail
             GetSQL_CustomerOrderBatchDetail &= ", CASE WHEN WMS_ProdWHBatchBin.BinLocationID = -99 THEN " & _
                                      vbNewLine
             GetSQL_CustomerOrderBatchDetail &= "         " & typConnection.dbcConnector.Str2SQL( _
-            clsParamVar.GetValue(typConnection, "TRANSLATIONS", ReturnTypes.ntString, _
-            "Short Stock location", ReturnTypes.ntID, False, False)) & vbNewLine & "ELSE " & _
+            clsParamVar.GetValue(typConnection, "TRANSLATIONS", ReturnTypes.Code, _
+            "Short Stock location", ReturnTypes.Description, False, False)) & vbNewLine & "ELSE " & _
             vbNewLine & "         " & _
             clsCommonFunctions.GetSQL_MLField(typConnection, "Description", "WMS_BinLocation", "WMS_BinLocation_ML", "") & "END AS BinLocationDesc "
 
@@ -444,18 +444,18 @@ Public Class clsCustomerOrderBatchDetail
         Dim sOutstandingStatus As String = ""
         Try
             sOutstandingStatus &= clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", _
-            1, ReturnTypes.ntNumField1, False)
+            1, ReturnTypes.NumField1, False)
             sOutstandingStatus &= ", " & clsParamVar.GetID(typConnection, _
-            "CUSTOMER_ORDER_PHYSICAL_STATUS", 2, ReturnTypes.ntNumField1, False)
-            sOutstandingStatus &= ", " & clsParamVar.GetID(typConnection, _
-            "CUSTOMER_ORDER_PHYSICAL_STATUS", _
-            3, ReturnTypes.ntNumField1, False)
+            "CUSTOMER_ORDER_PHYSICAL_STATUS", 2, ReturnTypes.NumField1, False)
             sOutstandingStatus &= ", " & clsParamVar.GetID(typConnection, _
             "CUSTOMER_ORDER_PHYSICAL_STATUS", _
-            4, ReturnTypes.ntNumField1, False)
+            3, ReturnTypes.NumField1, False)
             sOutstandingStatus &= ", " & clsParamVar.GetID(typConnection, _
             "CUSTOMER_ORDER_PHYSICAL_STATUS", _
-            5, ReturnTypes.ntNumField1, False)
+            4, ReturnTypes.NumField1, False)
+            sOutstandingStatus &= ", " & clsParamVar.GetID(typConnection, _
+            "CUSTOMER_ORDER_PHYSICAL_STATUS", _
+            5, ReturnTypes.NumField1, False)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -921,7 +921,7 @@ Public Class clsCustomerOrderBatchDetail
 
             dsDataSet = typConnection.dbcConnector.GetDataSet(sContext)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataSet)
-                Case TrueFalseErrorType.err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
                 Case TrueFalseErrorType.[True]
@@ -1185,7 +1185,7 @@ Public Class clsCustomerOrderBatchDetail
             sCondition = " WHERE CustomerOrderBatchDetail.CustomerOrderID = " & lCustomerOrderID
             sContext = GetSQL_CustomerOrderBatchDetail(typConnection, sCondition)
             Dim dsDataSet As DataSet = typConnection.dbcConnector.GetDataSet(sContext)
-            If typConnection.dbcConnector.DatasetIsEmpty(dsDataSet) = TrueFalseErrorType.err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsDataSet) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dsDataSet, "")

@@ -31,9 +31,9 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
             ' An empty dataset returns a new object with default values (ID 0). Callers test ID or
             ' AssignedToID rather than Nothing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.TrueFalse_True
+                Case TrueFalseErrorType.True
                     'No action if it was deleted
-                Case TrueFalseErrorType.TrueFalse_False
+                Case TrueFalseErrorType.False
                     ' lRow selects which row of table 0 to read. GetBulkSlipList passes each index
                     ' in turn.
                     drwData = dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -197,7 +197,7 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
 
         Dim typBulkSlip As cls_CustomerOrderBulkSlip
         Dim sSQL As String = ""
-        Dim typUser As cls_User
+        Dim typUser As ICS_Security.cls_User
 
         Try
 
@@ -205,7 +205,7 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
             ' Only a slip that nobody is assigned to and that is still in Created status can be
             ' cancelled. Otherwise the user is told why and nothing is changed.
             If typBulkSlip.AssignedToID > 0 Then
-                typUser = clsUser.GetUser(typBulkSlip.AssignedToID)
+                typUser = ICS_Security.clsUser.GetUser(typBulkSlip.AssignedToID)
                 typConnection.chlHandler.MLMsg_Handler("clsCustomerOrderBulkSlip_1", vbExclamation + vbOKOnly, {typBulkSlip.SlipNumber, typUser.Username})
                 Return False
             End If
@@ -239,7 +239,7 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
 
         Dim typBulkSlip As cls_CustomerOrderBulkSlip
         Dim sSQL As String = ""
-        Dim typUser As cls_User
+        Dim typUser As ICS_Security.cls_User
 
         Try
 
@@ -247,7 +247,7 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
             ' Only the user the slip is currently assigned to can unassign it. When the slip is
             ' unassigned and lAssignedUserID is 0, the IDs match and the update still runs.
             If typBulkSlip.AssignedToID <> lAssignedUserID Then
-                typUser = clsUser.GetUser(typBulkSlip.AssignedToID)
+                typUser = ICS_Security.clsUser.GetUser(typBulkSlip.AssignedToID)
                 typConnection.chlHandler.MLMsg_Handler("clsCustomerOrderBulkSlip_3", vbExclamation + vbOKOnly, {typBulkSlip.SlipNumber, typUser.Username})
                 Return False
             End If
@@ -494,9 +494,9 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
             ' When there are no rows or an error occurs, an empty list is returned rather than
             ' Nothing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.TrueFalse_True
+                Case TrueFalseErrorType.True
                     'No records
-                Case TrueFalseErrorType.TrueFalse_False
+                Case TrueFalseErrorType.False
                     'Records exist
                     'Loop for all the records retrieved
                     For lCount = 0 To dtsData.Tables(0).Rows.Count - 1
@@ -548,11 +548,11 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
 
             ' The lock type ID is the parameter for bulk pick slip creation locks, so only locks
             ' of that kind are checked.
-            nLockType = CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.ddlParam, CStr(eRecordLockType.Bulk_Pick_Slip_Creation), SearchParam_SortByTypes.sbtParam))
+            nLockType = CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, CStr(eRecordLockType.Bulk_Pick_Slip_Creation), SearchParam_SortByTypes.ID))
             For Each lID As Long In lstOrders
                 ' Any result other than TrueFalse_False counts as locked, so an error from the
                 ' lock check also holds the order back.
-                If clsRecordLock.CheckLock(nLockType, lID, False, typConnection, sName) <> TrueFalseErrorType.TrueFalse_False Then
+                If clsRecordLock.CheckLock(nLockType, lID, False, typConnection, sName) <> TrueFalseErrorType.False Then
                     ' GetDetails is used here only to fetch the order number for the message.
                     Call udtOrder.GetDetails(lID, sOrderNumber, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                     Call sMsg.AppendLine(typConnection.chlHandler.GetMLMessage("stdLockedBy", {sOrderNumber, sName}))
@@ -662,9 +662,9 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.TrueFalse_True
+                Case TrueFalseErrorType.True
                     'No records
-                Case TrueFalseErrorType.TrueFalse_False
+                Case TrueFalseErrorType.False
                     'Records exist
                     'Loop for all the records retrieved
                     For Each l As DataRow In dtsData.Tables(0).Rows
@@ -738,13 +738,13 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
             dstState = chlHandler.DatabaseObject.DatasetIsEmpty(dstDetails)
 
             Select Case dstState
-                Case TrueFalseErrorType.TrueFalse_Error
+                Case TrueFalseErrorType.Error
                     'Error
                     Call chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.TrueFalse_True 'No record
+                Case TrueFalseErrorType.True 'No record
                     Return False
-                Case TrueFalseErrorType.TrueFalse_False
+                Case TrueFalseErrorType.False
                     ' More than one match is treated as not found, so a slip number shared across
                     ' principals only resolves when sSearch2 narrows it down.
                     If dstDetails.Tables(0).Rows.Count > 1 Then Return False

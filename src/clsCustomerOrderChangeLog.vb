@@ -26,8 +26,8 @@ Public Class clsCustomerOrderChangeLog
         Try
 
             Dim txType As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If txType <> DBConnector.TrueFalseErrorType.ErrorOnCheck Then
-                If txType = DBConnector.TrueFalseErrorType.No Then
+            If txType <> DBConnector.TrueFalseErrorType.Error Then
+                If txType = DBConnector.TrueFalseErrorType.False Then
                     With dtsDataset.Tables(0).Rows(iRow)
                         CustomerOrderChangeLogObject.ID = .Item("ID")
                         CustomerOrderChangeLogObject.CustomerOrderID = .Item("CustomerOrderID")
@@ -395,13 +395,13 @@ Public Class clsCustomerOrderChangeLog
             sSQL &= " AND FLD.Code = '" & Replace(sFieldName, "'", "''") & "'"
             Dim dtsFieldID As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsFieldID) = DBConnector.TrueFalseErrorType.ErrorOnCheck Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsFieldID) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return CheckIfNeedToLogThisFieldName
             End If
 
             ' Yes (empty) means nothing is configured, and 0 tells the caller not to log.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsFieldID) <> DBConnector.TrueFalseErrorType.No Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsFieldID) <> DBConnector.TrueFalseErrorType.False Then
                 Return CheckIfNeedToLogThisFieldName
             End If
 

@@ -27,9 +27,9 @@ Public Class clsCustomerOrderExtraCharges
             lResult = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             ' An error from DatasetIsEmpty is reported and the empty object is returned. Any other
             ' non-Ok result also leaves the object unpopulated.
-            If lResult = TrueFalseErrorType.Err Then
+            If lResult = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-            ElseIf lResult = TrueFalseErrorType.Ok Then
+            ElseIf lResult = TrueFalseErrorType.False Then
                 'Arrays are 0 indexed! Make sure you pass in the row you EXACTLY require, not 1 off.
                 With dtsDataset.Tables(0).Rows(CInt(lRow))
                     ' A DBNull in any column without a ToString conversion throws here. The
@@ -378,9 +378,9 @@ Public Class clsCustomerOrderExtraCharges
             dstData = typConnection.prmParameters.GetParamDataset("SERVICE_CODE", True, False, sSQL)
             'Check the dataset actually contains records
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.Ok
+                Case TrueFalseErrorType.False
                     ' Each matching row overwrites the previous one, so with several matches the
                     ' last row in the default view wins. With no match, a default object is
                     ' returned.

@@ -13,9 +13,9 @@ Public Class clsCustomerOrderImportException
         Dim dtrMyDatarow As DataRow
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     'Do nothing.
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     ' The column names read below must match the SELECT list in
                     ' GetSQL_CustomerOrderImportExceptions.
                     dtrMyDatarow = dtsDataset.Tables(0).Rows(lRow)
@@ -31,7 +31,7 @@ Public Class clsCustomerOrderImportException
                         If Not IsDBNull(dtrMyDatarow.Item("LogWhen")) Then .LogWhen = dtrMyDatarow.Item("LogWhen")
                         .IsExceptionCleared = dtrMyDatarow.Item("IsExceptionCleared")
                     End With
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception 'Error Handler
@@ -284,14 +284,14 @@ Public Class clsCustomerOrderImportException
             Dim sSQL As String = ""
             sSQL = "SELECT TOP 1 ID FROM CustomerOrderImportExceptions "
             sSQL = sSQL & " WHERE CustomerOrderID = " & lCustomerOrderID
-            sSQL = sSQL & " AND IsExceptionCleared = " & DBConnector.YesNoType.nNo
+            sSQL = sSQL & " AND IsExceptionCleared = " & DBConnector.YesNoType.No
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -313,19 +313,19 @@ Public Class clsCustomerOrderImportException
             Dim sSQL As String = ""
             ' Val turns a non-numeric or missing parameter value into 0. The query would then
             ' match type ID 0 instead of failing.
-            Dim AddressExceptionsType As Long = Val(clsParamVar.GetValue(typConnection, "CUSTOMER_ORDER_IMPORT_EXCEPTION_TYPE", ManageParameters.ReturnTypes.basParameters_ReturnType_StringValue, "RECEIVER_ADDRESS_EXCEPTION", CType(6, ManageParameters.ReturnTypes), False, False))
+            Dim AddressExceptionsType As Long = Val(clsParamVar.GetValue(typConnection, "CUSTOMER_ORDER_IMPORT_EXCEPTION_TYPE", ManageParameters.ReturnTypes.Code, "RECEIVER_ADDRESS_EXCEPTION", CType(6, ManageParameters.ReturnTypes), False, False))
 
             sSQL = "SELECT TOP 1 ID FROM CustomerOrderImportExceptions "
             sSQL = sSQL & " WHERE CustomerOrderID = " & lCustomerOrderID
             sSQL = sSQL & " AND CustomerOrderImportExceptionTypeID = " & AddressExceptionsType
-            sSQL = sSQL & " AND IsExceptionCleared = " & DBConnector.YesNoType.nNo
+            sSQL = sSQL & " AND IsExceptionCleared = " & DBConnector.YesNoType.No
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -348,7 +348,7 @@ Public Class clsCustomerOrderImportException
             sSQL = GetSQL_CustomerOrderImportExceptions(typConnection, " WHERE CustomerOrderID = " & typCustomerOrder.ID)
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 ' The empty case shares this branch with the populated one. Only a connector error
                 ' is reported.

@@ -801,7 +801,7 @@ Public Class clsCustomerOrderLine
 			sSQL = sSQL & clsCommonFunctions.GetSQL_MLField(typConnection, "Code", "Product", "Product_ML", "") & vbNewLine
 			sSQL = sSQL & " END AS ProductCode "
 			sSQL = sSQL & ", CASE WHEN CustomerOrderLine.ProductID = -99 THEN" & vbNewLine
-			sSQL = sSQL & "       " & typConnection.dbcConnector.Str2SQL(clsParamVar.GetValue(typConnection, "TRANSLATIONS", ManageParameters.ReturnTypes.TextField4, "Missing Product", ManageParameters.ReturnTypes.ReturnIDField, False, False)) & vbNewLine
+			sSQL = sSQL & "       " & typConnection.dbcConnector.Str2SQL(clsParamVar.GetValue(typConnection, "TRANSLATIONS", ManageParameters.ReturnTypes.TextField4, "Missing Product", ManageParameters.ReturnTypes.Description, False, False)) & vbNewLine
 			sSQL = sSQL & " ELSE "
 			sSQL = sSQL & "       " & clsCommonFunctions.GetSQL_MLField(typConnection, "LongDescription", "Product", "Product_ML", "") & vbNewLine
 			sSQL = sSQL & " END AS ProductDesc "

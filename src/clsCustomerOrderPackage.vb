@@ -13,8 +13,8 @@ Public Class clsCustomerOrderPackage
         Dim typCustomerOrderPackage As New cls_CustomerOrderPackage
         Try
             Dim typResult As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If typResult <> TrueFalseErrorType.Error_occured Then
-                If typResult = TrueFalseErrorType.False_ Then
+            If typResult <> TrueFalseErrorType.Error Then
+                If typResult = TrueFalseErrorType.False Then
                     'Populate package business object
                     With dtsDataset.Tables(0).Rows(lRow)
                         ' Each of these four columns must be in the row, as returned by
@@ -288,14 +288,14 @@ Public Class clsCustomerOrderPackage
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             'Check the returned dataset
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.False_ 'The dataset is not empty
+                Case TrueFalseErrorType.False 'The dataset is not empty
                     'Gets all the returned packages
                     For idx As Integer = 0 To dtsDataset.Tables(0).Rows.Count - 1
                         ' Each row index is passed in, so Populate_CustomerOrderPackage reads
                         ' that row and not the default first one.
                         typCustomerOrderPackage.Add(Populate_CustomerOrderPackage(dtsDataset, typConnection, idx))
                     Next
-                Case TrueFalseErrorType.Error_occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 

@@ -41,7 +41,7 @@ Public Class clsCustomerOrderPhysicalStatusVariables
                         Case ReturnTypes.Description
                             ' A null column value gives an empty string.
                             strReturn = .Item(0)("Description").ToString
-                        Case ReturnTypes.StatusID
+                        Case ReturnTypes.ID
                             strReturn = .Item(0)("ID").ToString
                         Case ReturnTypes.NumField1
                             strReturn = .Item(0)("NumField1").ToString

@@ -306,14 +306,14 @@ Public Class clsCustomerOrderPickSlip
             For Each lCustomerOrderID As Long In lstCustomerOrderIDs
 
                 lStatusID = clsCustomerOrder.GetCustomerOrderStatus(lCustomerOrderID, typConnection)
-                Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", lStatusID, ManageParameters.ReturnTypes.Codes, False)
+                Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", lStatusID, ManageParameters.ReturnTypes.NumField1, False)
 
-                    Case CustomerOrderPhysicalStatuses.Created, CustomerOrderPhysicalStatuses.PartiallyPicked
+                    Case clsParamVar.CustomerOrderPhysicalStatuses.Created, clsParamVar.CustomerOrderPhysicalStatuses.PartiallyPicked
                         If Not AutoDespatch(lCustomerOrderID, typConnection) Then
                             lstPrintPickingSlip.Add(lCustomerOrderID)
                         End If
 
-                    Case CustomerOrderPhysicalStatuses.Picked
+                    Case clsParamVar.CustomerOrderPhysicalStatuses.Picked
                         lstPrintPickingSlip.Add(lCustomerOrderID)
                 End Select
 
@@ -705,7 +705,7 @@ Public Class clsCustomerOrderPickSlip
                     bNoFormatChange = True
                 Else
                     _lAltFieldID = lAltFieldID
-                    _typAltFormatLink = typConnection.prmParameters.GetParamClass("ALT_CUSTOMERORDER_FORMAT_LINK", ManageParameters.SearchParam_SortByTypes.ParentParamID, lAltFieldID)
+                    _typAltFormatLink = typConnection.prmParameters.GetParamClass("ALT_CUSTOMERORDER_FORMAT_LINK", ManageParameters.SearchParam_SortByTypes.NumField1, lAltFieldID)
                 End If
 
                 If _typAltFormatLink.ID = 0 Then
@@ -798,7 +798,7 @@ Public Class clsCustomerOrderPickSlip
             GetBinDetails(typConnection)
             ' The grouped DG view is loaded only under this setting, and GetDGLines tests the same
             ' setting before using it.
-            If Val(_typCustOrderDefaultValueVar.GetValue("PRINT_GROUPED_DG_INFO_LINES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Codes)) Then
+            If Val(_typCustOrderDefaultValueVar.GetValue("PRINT_GROUPED_DG_INFO_LINES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 GetDGDetailsGroupBy(typConnection)
             End If
 
@@ -836,7 +836,7 @@ Public Class clsCustomerOrderPickSlip
             ldefaultValues = New clsDefaultValueVar(typConnection, "WMS_GEN_DEFAULTS")
             ' Track-packages decides whether the bin-order layout uses the pallet variants of its
             ' sections.
-            bTrackPackages = (Val(ldefaultValues.GetValue("TRACK_PACKAGES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Codes)))
+            bTrackPackages = (Val(ldefaultValues.GetValue("TRACK_PACKAGES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)))
 
             'GET DOCUMENT HEADER
             sHeader = GetCustOrderHeader(iHeight, typConnection)
@@ -913,7 +913,7 @@ Public Class clsCustomerOrderPickSlip
                     End If
                     _stbCurrentPage.Append(strBinLocations)
                 Else
-                    If Val(_typCustOrderDefaultValueVar.GetValue("PRINT_PICKING_SLIP_BIN_LOCATION_ORDER", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Codes)) Then
+                    If Val(_typCustOrderDefaultValueVar.GetValue("PRINT_PICKING_SLIP_BIN_LOCATION_ORDER", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
 
                         strProductOrParticulars = GetLinesInBinOrder(dPageHeight - _iCurrPageHeight - iFooterHeight, iLineHeight, bTrackPackages, typConnection)
 
@@ -1393,8 +1393,8 @@ Public Class clsCustomerOrderPickSlip
             End With
 
             'fetch delivery details
-            clsDeliveryArea.GetDetails(_typCustomerOrder.DestinationAreaID, "", sDeliveryArea, , , , typConnection.chlHandler)
-            clsDeliveryRun.GetDetails(_typCustomerOrder.DeliveryRunID, sDeliveryRunDescription, "", , , , typConnection.chlHandler)
+            clsDeliveryArea.GetDetails(_typCustomerOrder.DestinationAreaID, "", sDeliveryArea, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
+            clsDeliveryRun.GetDetails(_typCustomerOrder.DeliveryRunID, sDeliveryRunDescription, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
             toWarehouse = clsWarehouse.GetWarehouse(typConnection, _typCustomerOrder.WarehouseID, True, False)
             If toWarehouse.DepotID > 0 Then
@@ -1439,7 +1439,7 @@ Public Class clsCustomerOrderPickSlip
             stbHeader.Replace("%DelDate%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatDate(_typCustomerOrder.DeliveryDate, "DATE_Short")))
 
             'get the dispatch point (Only for pick slips)
-            clsDispatchPoint.GetDetails(_typCustomerOrder.DispatchBinID, sDispatchPoint, "", , , , typConnection.chlHandler)
+            clsDispatchPoint.GetDetails(_typCustomerOrder.DispatchBinID, sDispatchPoint, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
             stbHeader.Replace("%PickTo%", System.Web.HttpUtility.HtmlEncode(sDispatchPoint))
 
@@ -1490,7 +1490,7 @@ Public Class clsCustomerOrderPickSlip
             Else
                 ' This choice must match the one in PrintDocument, because the bin-order columns
                 ' fit only the bin-order lines.
-                If Val(clsDefaultValues.GetValue("PRINT_PICKING_SLIP_BIN_LOCATION_ORDER", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Codes)) Then
+                If Val(clsDefaultValues.GetValue("PRINT_PICKING_SLIP_BIN_LOCATION_ORDER", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                     stbColumns.Append(GetReportXML("Column Headers Bin Order", iHeight, typConnection))
                 Else
                     stbColumns.Append(GetReportXML("Column Headers", iHeight, typConnection))
@@ -2207,7 +2207,7 @@ Public Class clsCustomerOrderPickSlip
 
             ' This test must agree with the constructor's, because the grouped view is loaded only
             ' when the setting was Yes there.
-            If Val(_typCustOrderDefaultValueVar.GetValue("PRINT_GROUPED_DG_INFO_LINES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Codes)) Then
+            If Val(_typCustOrderDefaultValueVar.GetValue("PRINT_GROUPED_DG_INFO_LINES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
 
                 'Process The ID's For The Print Out
                 For _iLineCounter = _iLineCounter To _dtvDGDataGroupByPrintOut.Count - 1

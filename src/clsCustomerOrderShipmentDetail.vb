@@ -85,7 +85,7 @@ Public Class clsCustomerOrderShipmentDetail
             sSQL = GetSQL_CustomerOrderShipmentDetail(typConnection, "WHERE ReferenceTypeID = " & ReferenceType.CustomerOrder & " AND ReferenceID = " & typCustomerOrder.ID & " ORDER BY ID")
             dtsOrderShipmentDetail = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsOrderShipmentDetail)
-                Case TrueFalseErrorType.Unknown
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case Else 'Nothing or false
                     gcmlFunction.SetDefault(dtsOrderShipmentDetail, "")
@@ -119,7 +119,7 @@ Public Class clsCustomerOrderShipmentDetail
             ' An empty dataset leaves the new, empty object in place. Only row iRow is read, so a
             ' search matching several rows yields just the first.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Unknown
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     Dim dtrDatarow As DataRow = dtsDataset.Tables(0).Rows(iRow)
@@ -409,7 +409,7 @@ Public Class clsCustomerOrderShipmentDetail
 
             ' All statements are gathered into one batch and sent together at the end. Only labels
             ' of details currently in the order's list are deleted.
-            For Each typCustomerOrderShipmentDetail As cls_CustomerOrderShipmentDetail In typCustomerOrder.CustomerOrderShipmentDetails()
+            For Each typCustomerOrderShipmentDetail As cls_CustomerOrderShipmentDetail In typCustomerOrder.CustomerOrderShipmentDetails
                 'Delete labels for this detail
                 sSQL &= GetSQL_Delete_CustomerOrderShipmentDetailLabels(typCustomerOrderShipmentDetail, typConnection) & vbNewLine
 
@@ -438,7 +438,7 @@ Public Class clsCustomerOrderShipmentDetail
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSubcontractors)
                 ' After the error is reported, control falls through to the final Return False.
-                Case TrueFalseErrorType.Unknown
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                     Return False
@@ -549,7 +549,7 @@ Public Class clsCustomerOrderShipmentDetail
             dtsOrderShipmentDetail = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsOrderShipmentDetail)
-                Case TrueFalseErrorType.Unknown
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 ' A truly empty result leaves the totals object as it was constructed.
                 Case TrueFalseErrorType.True

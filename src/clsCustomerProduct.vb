@@ -34,7 +34,7 @@ Public Class clsCustomerProduct
         Dim typWMS_CustomerProduct As New cls_WMS_CustomerProduct
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.FalseResult
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
 
                         typWMS_CustomerProduct.ID = .Item("ID")
@@ -48,10 +48,10 @@ Public Class clsCustomerProduct
                         If Not IsDBNull(.Item("LastUpdated")) Then typWMS_CustomerProduct.LastUpdated = .Item("LastUpdated")
 
                     End With
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.TrueResult
+                Case DBConnector.TrueFalseErrorType.True
                     'no results
             End Select
         Catch ex As Exception

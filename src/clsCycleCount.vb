@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports CentralHandlerLibrary.Handler
 Imports CommonLibrary.CommonLibrary
 

@@ -32,7 +32,7 @@ Public Class clsCycleCountCategory
 
             Select Case tfType
                 '*******************************************
-                Case TrueFalseErrorType.Error_Ocurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     '*******************************************
                 Case TrueFalseErrorType.False
@@ -167,7 +167,7 @@ Public Class clsCycleCountCategory
 
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Ocurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.False
@@ -374,7 +374,7 @@ Public Class clsCycleCountCategory
             sSQL = GetSQL_WMS_CycleCountCategory(typConnection, " WHERE [Code] = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND PrincipalID = " & lPrincipalID & " AND [ID] <> " & lExceptID)
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Ocurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.False
@@ -440,7 +440,7 @@ Public Class clsCycleCountCategory
             Dim dtsDataset As DataSet
             dtsDataset = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Ocurred
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.True

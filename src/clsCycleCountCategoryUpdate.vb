@@ -32,12 +32,12 @@ Public Class clsCycleCountCategoryUpdate
 
     Public Sub UpdateWarehouseCategories(typConnection As clsConnectionVars)
         Try
-            Dim dsWarehouses As DataSet = typConnection.dbcConnector.GetDataSet("SELECT ID FROM WMS_Warehouse WHERE UseCycleCounting = " & YesNoType.YES)
+            Dim dsWarehouses As DataSet = typConnection.dbcConnector.GetDataSet("SELECT ID FROM WMS_Warehouse WHERE UseCycleCounting = " & YesNoType.Yes)
             ' An empty warehouse list matches no case, so nothing runs and no events are raised.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsWarehouses)
-                Case TrueFalseErrorType.ERROR_OCCURRED
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     Dim warehouseRow As DataRow
                     For Each warehouseRow In dsWarehouses.Tables(0).Rows
                         Me.UpdateWarehouseCategories(warehouseRow("ID"), typConnection)
@@ -72,10 +72,10 @@ Public Class clsCycleCountCategoryUpdate
             ' On an error this returns without raising FinishedProcessing. An empty set raises no
             ' count event, runs the loop zero times and still raises FinishedProcessing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsProduct)
-                Case TrueFalseErrorType.ERROR_OCCURRED
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     RaiseEvent NumberOfProductsToProcess(Me, New CycleCountCategoryArgs(dsProduct.Tables(0).Rows.Count))
             End Select
 

@@ -213,7 +213,7 @@ Public Class clsCycleCountGeneration
 
                         If cycleCountHeader.ID > 0 Then
 
-                            cycleCountHeader.Active = YesNoType.True
+                            cycleCountHeader.Active = YesNoType.Yes
                             clsCycleCountHeader.UpdateWMS_CycleCountHeader(cycleCountHeader, typConnection)
 
                         Else
@@ -312,7 +312,7 @@ Public Class clsCycleCountGeneration
             iMinCounts = typCategory.MinCounts
 
             'Get Cycle Count Length form Principal Table
-            Dim typPrinc As cls_Principal
+            Dim typPrinc As cls_WMS_Principal
             typPrinc = clsPrincipal.GetPrincipal(typConnection, lPrincipalID, True)
             Dim iCycleLen As Integer = typPrinc.CycleCountLength
             Dim lstCountableDays As List(Of Integer) = GetCountingDays(lPrincipalID, lWarehouseID, typConnection)
@@ -555,13 +555,13 @@ Public Class clsCycleCountGeneration
                     ' Only the first row's flags are used. When no row exists the list stays
                     ' empty, and the caller then finds no countable days and generates nothing.
                     Dim dr As DataRow = ds.Tables(0).Rows(0)
-                    If dr("MondayFlag") = YesNoType.True Then lstResult.Add(DayOfWeek.Monday)
-                    If dr("TuesdayFlag") = YesNoType.True Then lstResult.Add(DayOfWeek.Tuesday)
-                    If dr("WednesdayFlag") = YesNoType.True Then lstResult.Add(DayOfWeek.Wednesday)
-                    If dr("ThursdayFlag") = YesNoType.True Then lstResult.Add(DayOfWeek.Thursday)
-                    If dr("FridayFlag") = YesNoType.True Then lstResult.Add(DayOfWeek.Friday)
-                    If dr("SaturdayFlag") = YesNoType.True Then lstResult.Add(DayOfWeek.Saturday)
-                    If dr("SundayFlag") = YesNoType.True Then lstResult.Add(DayOfWeek.Sunday)
+                    If dr("MondayFlag") = YesNoType.Yes Then lstResult.Add(DayOfWeek.Monday)
+                    If dr("TuesdayFlag") = YesNoType.Yes Then lstResult.Add(DayOfWeek.Tuesday)
+                    If dr("WednesdayFlag") = YesNoType.Yes Then lstResult.Add(DayOfWeek.Wednesday)
+                    If dr("ThursdayFlag") = YesNoType.Yes Then lstResult.Add(DayOfWeek.Thursday)
+                    If dr("FridayFlag") = YesNoType.Yes Then lstResult.Add(DayOfWeek.Friday)
+                    If dr("SaturdayFlag") = YesNoType.Yes Then lstResult.Add(DayOfWeek.Saturday)
+                    If dr("SundayFlag") = YesNoType.Yes Then lstResult.Add(DayOfWeek.Sunday)
 
                 Case TrueFalseErrorType.Error
 

@@ -18,7 +18,7 @@ Public Class clsCycleCountSetup
         Try
             ' The empty-dataset case has no branch, so it simply returns the unfilled object.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                         typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.[False]

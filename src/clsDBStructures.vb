@@ -17,7 +17,7 @@ Public Class cls_FMS_ExchangeRate
 	''' <summary>
 	''' New objects default to active, so they are inserted as active unless this is changed.
 	''' </summary>
-	Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Boolean_true
+	Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 End Class
 
 Public Class cls_FMS_ForecastExchangeRate
@@ -33,5 +33,5 @@ Public Class cls_FMS_ForecastExchangeRate
 	''' <summary>
 	''' New objects default to active, so they are inserted as active unless this is changed.
 	''' </summary>
-	Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Boolean_true
+	Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 End Class

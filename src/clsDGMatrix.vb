@@ -329,7 +329,7 @@ Public Class clsDGMatrix
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     Dim sDGClassNames As String = ""
 
                     For Each row As DataRow In dsDataset.Tables(0).Rows
@@ -342,9 +342,9 @@ Public Class clsDGMatrix
                     End If
 
                 ' An empty result means no forbidden class pair, so checking moves on.
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.ERR
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
             End Select
@@ -355,7 +355,7 @@ Public Class clsDGMatrix
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     Dim sDGUNIDNames As String = ""
 
                     For Each row As DataRow In dsDataset.Tables(0).Rows
@@ -367,9 +367,9 @@ Public Class clsDGMatrix
                         Return False
                     End If
 
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.ERR
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
             End Select
@@ -525,9 +525,9 @@ Public Class clsDGMatrix
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     Return False
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                 Case Else
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
@@ -566,9 +566,9 @@ Public Class clsDGMatrix
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     Return False
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                 Case Else
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False

@@ -20,7 +20,7 @@ Public Class clsDT_Action
         Dim typDT_Action As New cls_DT_Action
         Try
             Dim dbError As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If dbError <> TrueFalseErrorType.ErrorException Then
+            If dbError <> TrueFalseErrorType.Error Then
                 If dbError = TrueFalseErrorType.False Then
                     ' lRow must be below the row count. An index out of range throws, and the
                     ' catch below reports it.
@@ -312,7 +312,7 @@ Public Class clsDT_Action
             sSQL = GetSQL_DT_Action(typConnection, " WHERE JobID = " & lJobID & " ORDER BY SequenceNo")
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim dbError As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If dbError <> TrueFalseErrorType.ErrorException Then
+            If dbError <> TrueFalseErrorType.Error Then
                 If dbError = TrueFalseErrorType.False Then
                     For iRowCounter As Integer = 0 To dtsDataset.Tables(0).Rows.Count - 1
                         ' Populate_DT_Action repeats the empty check for every row. The row index

@@ -23,7 +23,7 @@ Public Class clsDT_ActionType
             ' NoErrorFalse means the dataset has rows and no error occurred; an empty result or an
             ' error is reported and a blank object is returned.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.NoErrorFalse
+                Case DBConnector.TrueFalseErrorType.False
                     ' An lRow beyond the last row raises an exception, which is caught, and the
                     ' object comes back filled only as far as it got.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -322,7 +322,7 @@ Public Class clsDT_ActionType
                 sSQL = GetSQL_DT_ActionType(typConnection, sSearch)
                 Dim dtsDTActionTypes As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case .DatasetIsEmpty(dtsDTActionTypes)
-                    Case DBConnector.TrueFalseErrorType.NoErrorFalse
+                    Case DBConnector.TrueFalseErrorType.False
                         Dim typActionType As cls_DT_ActionType
                         For i As Integer = 0 To dtsDTActionTypes.Tables(0).Rows.Count - 1
                             typActionType = Populate_DT_ActionType(typConnection, dtsDTActionTypes, i)

@@ -548,7 +548,7 @@ Public Class clsDWZ_Builder
 
             ' Non-ID searches fetch at most two rows, which is enough to tell a unique name
             ' from a duplicate. ID searches take no limit.
-            If eSearch <> AdvancedTextBox.eSearchField.SEARCH_ID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " TOP 2 "
             End If
 
@@ -559,9 +559,9 @@ Public Class clsDWZ_Builder
 
             ' Any other eSearch adds no WHERE. A table holding exactly one builder then
             ' returns it, and a larger table returns False.
-            If eSearch = AdvancedTextBox.eSearchField.SEARCH_ID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE [DWZ_Builder].[ID] = " & lID
-            ElseIf eSearch = AdvancedTextBox.eSearchField.SEARCH_CODE Then
+            ElseIf eSearch = AdvancedTextBox.eSearchField.Code Then
                 sSQL = sSQL & " WHERE [DWZ_Builder].[Name] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
             End If
 

@@ -13,7 +13,7 @@ Public Class clsDWZ_Builder_Field
             ' Any result other than NoErrors or Errors skips the loop, so an empty dataset returns
             ' an empty list without reporting an error.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.NoErrors
+                Case DBConnector.TrueFalseErrorType.False
                     For Each drwData As DataRow In dtsDataset.Tables(0).Rows
                         Dim typDWZ_Builder_Field As New cls_DWZ_Builder_Field
 
@@ -44,7 +44,7 @@ Public Class clsDWZ_Builder_Field
                         typDWZ_Builder_Field.TotalFunction = drwData("TotalFunction").ToString
                         lrtnList.Add(typDWZ_Builder_Field)
                     Next
-                Case DBConnector.TrueFalseErrorType.Errors
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -61,7 +61,7 @@ Public Class clsDWZ_Builder_Field
         Dim typDWZ_Builder_Field As New cls_DWZ_Builder_Field
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.NoErrors
+                Case DBConnector.TrueFalseErrorType.False
                     ' If lRow is past the last row this throws. The catch reports it and the
                     ' method returns a new, unfilled object.
                     Dim drwData As DataRow = dtsDataset.Tables(0).Rows(lRow)
@@ -85,7 +85,7 @@ Public Class clsDWZ_Builder_Field
                     typDWZ_Builder_Field.VirtualString = drwData("VirtualString").ToString
                     typDWZ_Builder_Field.DisplayFormat = drwData("DisplayFormat").ToString
                     typDWZ_Builder_Field.TotalFunction = drwData("TotalFunction").ToString
-                Case DBConnector.TrueFalseErrorType.Errors
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

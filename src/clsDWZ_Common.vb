@@ -31,7 +31,7 @@ Public Class clsDWZ_Common
         Try
             ' The standard type comes from the ICS_FORMS_TYPE parameter, with icsDefault passed as
             ' the default.
-            Dim lStandardType As Long = clsParamVar.GetValue(_typConnection, "ICS_FORMS_TYPE", ManageParameters.ReturnTypes.cvData, enumICSFormsType.icsDefault)
+            Dim lStandardType As Long = clsParamVar.GetValue(_typConnection, "ICS_FORMS_TYPE", ManageParameters.ReturnTypes.NumField1, enumICSFormsType.icsDefault)
 
             ' And does not short-circuit in VB, so both comparisons always run.
             If typBuilder._Orig_TypeID = lStandardType And typBuilder.ID > 0 Then
@@ -58,7 +58,7 @@ Public Class clsDWZ_Common
     Public Function SavingCopyOfStandard(ByVal typReport As DBStructure.cls_DWZ_Report) As Boolean
         SavingCopyOfStandard = False
         Try
-            Dim lStandardType As Long = _typConnection.prmParameters.GetParamID("ICS_FORMS_TYPE", ManageParameters.SearchParam_Types.cvData, CStr(10), ManageParameters.SearchParam_SortByTypes.cvSPS_ParamID)
+            Dim lStandardType As Long = _typConnection.prmParameters.GetParamID("ICS_FORMS_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(10), ManageParameters.SearchParam_SortByTypes.ID)
 
             If typReport._Orig_TypeID = lStandardType And typReport.ID > 0 Then
                 If _typConnection.chlHandler.SecurityObject.IsSuperUser Then
@@ -77,7 +77,7 @@ Public Class clsDWZ_Common
                     typReport._AffirmedSaveAsNew = True
                     ' The copy gets the ICS_FORMS_TYPE parameter whose data value is "1", while
                     ' the standard type is the one whose data value is "10".
-                    typReport.TypeID = _typConnection.prmParameters.GetParamID("ICS_FORMS_TYPE", ManageParameters.SearchParam_Types.cvData, CStr(1), ManageParameters.SearchParam_SortByTypes.cvSPS_ParamID)
+                    typReport.TypeID = _typConnection.prmParameters.GetParamID("ICS_FORMS_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.ID)
                     ' The copy starts with an empty schedule of type Undefined rather than
                     ' inheriting the standard report's schedule.
                     typReport._TaskSchedule = New cls_TaskSchedule(_typConnection, eTaskType.Undefined)

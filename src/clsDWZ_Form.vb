@@ -88,8 +88,8 @@ Public Class clsDWZ_Form
                         ' DWZReport type. Both the Param ID and the enum are replaced so they stay
                         ' consistent with each other. The change is only in memory until the form
                         ' is saved.
-                        If typNew._eDataSourceType = enumDWZInputDataSourceType.NONE Then
-                            typNew.DataSourceTypeID = _typConnection.prmParameters.GetParamID("DWZ_INPUT_DATASOURCE_TYPE", SearchParam_Types.NumField1, enumDWZInputDataSourceType.DWZReport, SearchParam_SortByTypes.OldestFirst)
+                        If typNew._eDataSourceType = enumDWZInputDataSourceType.Unknown Then
+                            typNew.DataSourceTypeID = _typConnection.prmParameters.GetParamID("DWZ_INPUT_DATASOURCE_TYPE", SearchParam_Types.NumField1, enumDWZInputDataSourceType.DWZReport, SearchParam_SortByTypes.ID)
                             typNew._eDataSourceType = enumDWZInputDataSourceType.DWZReport
                         End If
 
@@ -124,12 +124,12 @@ Public Class clsDWZ_Form
             If sSQLUpdate = "" Then Exit Function
 
             bReturn = _typConnection.dbcConnector.ExecTransaction(sSQLUpdate)
-            ' ReferenceID is set before DoUpdateTaskSchedule and the save, so the stored schedule
+            ' ReferenceID is set before IsDirty_Schedule and the save, so the stored schedule
             ' always points at this form.
             typDWZ_Form._TaskSchedule.ReferenceID = typDWZ_Form.ID
-            ' The schedule is written only when DoUpdateTaskSchedule says so. When it is saved,
+            ' The schedule is written only when IsDirty_Schedule finds a change. When it is saved,
             ' its DateLastRun is cleared in the same transaction.
-            If typDWZ_Form.DoUpdateTaskSchedule(_typConnection) Then
+            If typDWZ_Form.IsDirty_Schedule(_typConnection) Then
                 If bReturn Then bReturn = clsTaskSchedule.SaveTaskSchedule(typDWZ_Form._TaskSchedule, _typConnection, True)
                 If bReturn Then bReturn = _typConnection.dbcConnector.ExecTransaction("UPDATE TaskSchedule SET DateLastRun=NULL WHERE ID=" & typDWZ_Form._TaskSchedule.ID)
             End If

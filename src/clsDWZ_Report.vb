@@ -205,7 +205,7 @@ Public Class clsDWZ_Report
                         ' An Auto criterion set to NoVal is not written. If it already has an ID,
                         ' it keeps its stored row unchanged, because DeleteCriteria only unlinks
                         ' IDs absent from ReportCriteria.
-                        If typCriteria.SearchTypeEnum = DBStructure.cls_DWZ_Report_Criteria.enumOperatorType.NoVal Then
+                        If typCriteria.SearchTypeEnum = DBStructure.cls_DWZ_Report_Criteria.enumSearchType.Unknown Then
                             'do nothing
                         Else
                             typCriteria.DWZReportID = typDWZReport.ID
@@ -725,5 +725,12 @@ Public Class clsDWZ_Report
     End Function
 #End Region
 
+    ''' <summary>
+    ''' The summary a report column shows. The numbers are the grid's summary types, which the
+    ''' columns store and hand to the grid as they are; 6 (None) is the columns' default.
+    ''' </summary>
+    Public Enum enumReportSummaryType
+        None = 6
+    End Enum
 
 End Class

@@ -18,7 +18,7 @@ Public Class clsDWZ_Report_Criteria
             Dim tfCheckDataSet As DBConnector.TrueFalseErrorType
 
             tfCheckDataSet = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If tfCheckDataSet <> DBConnector.TrueFalseErrorType.Err Then
+            If tfCheckDataSet <> DBConnector.TrueFalseErrorType.Error Then
                 If tfCheckDataSet = DBConnector.TrueFalseErrorType.False Then
 
                     With dtsDataset.Tables(0).Rows.Item(lRow)

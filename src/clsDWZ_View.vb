@@ -8,7 +8,7 @@ Public Class clsDWZ_View
       Try
          With typConnection.dbcConnector
             Select Case .DatasetIsEmpty(dtsDataset)
-               Case DBConnector.TrueFalseErrorType.Err
+               Case DBConnector.TrueFalseErrorType.Error
                   typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                        .GetErrorException, MsgBoxStyle.Critical)
                Case DBConnector.TrueFalseErrorType.False
@@ -342,7 +342,7 @@ Public Class clsDWZ_View
          Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
          With typConnection.dbcConnector
             Select Case .DatasetIsEmpty(dtsData)
-               Case DBConnector.TrueFalseErrorType.Err
+               Case DBConnector.TrueFalseErrorType.Error
                   typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                        .GetErrorException, MsgBoxStyle.Critical)
                   Return False
@@ -378,7 +378,7 @@ Public Class clsDWZ_View
          dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
          With typConnection.dbcConnector
             Select Case .DatasetIsEmpty(dtsData)
-               Case DBConnector.TrueFalseErrorType.Err
+               Case DBConnector.TrueFalseErrorType.Error
                   Return False
                Case DBConnector.TrueFalseErrorType.True
                   Return False

@@ -19,11 +19,11 @@ Public Class clsDailySales
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.UnknownError
+                Case TrueFalseErrorType.Error
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
 
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
 

@@ -205,7 +205,7 @@ Public Class clsDataEvent
 
 
             If dtvLines.Count > 0 Then
-                dtvLines(0).Item("GPSWorkingFlag") = YesNoType.YTYes
+                dtvLines(0).Item("GPSWorkingFlag") = YesNoType.Yes
                 dtvLines(0).Item("GPSLineStartTime") = typDataEvent.StartTime
                 dtvLines(0).Item("GPSOdometer") = typDataEvent.StartOdometer
                 dtvLines(0).Item("GPSLocation") = typDataEvent.StartLocation
@@ -278,10 +278,10 @@ Public Class clsDataEvent
                         sWhere &= " AND LineTime < " & typConnection.dbcConnector.Date2RowFilter(dteTime)
                         dtvLines.RowFilter = sWhere
                         For lIdx As Integer = 0 To dtvLines.Count - 1
-                            dtvLines(lIdx).Item("GPSWorkingFlag") = YesNoType.YTYes
+                            dtvLines(lIdx).Item("GPSWorkingFlag") = YesNoType.Yes
                             ' Lines edited by hand keep their WorkingFlag. Only the GPS flag is
                             ' overwritten.
-                            If dtvLines(lIdx).Item("ManualEditFlag") = 0 Then dtvLines(lIdx).Item("WorkingFlag") = YesNoType.YTYes
+                            If dtvLines(lIdx).Item("ManualEditFlag") = 0 Then dtvLines(lIdx).Item("WorkingFlag") = YesNoType.Yes
                         Next
                 End Select
             End If
@@ -348,8 +348,8 @@ Public Class clsDataEvent
                     ' -1 means the line has no GPS state yet. Only those lines become working.
                     ' Lines already set, such as rest lines inside the shift, keep their GPS flag.
                     If dtvLines(lIdx).Item("GPSWorkingFlag") = -1 Then
-                        dtvLines(lIdx).Item("GPSWorkingFlag") = YesNoType.YTYes
-                        If dtvLines(lIdx).Item("ManualEditFlag") = 0 Then dtvLines(lIdx).Item("WorkingFlag") = YesNoType.YTYes
+                        dtvLines(lIdx).Item("GPSWorkingFlag") = YesNoType.Yes
+                        If dtvLines(lIdx).Item("ManualEditFlag") = 0 Then dtvLines(lIdx).Item("WorkingFlag") = YesNoType.Yes
                     End If
 
 
@@ -357,7 +357,7 @@ Public Class clsDataEvent
                         'First of the records is used as the start time of that record
                         'the GPS lines all start from 00 minutes past the hour
                         'whereas our first item of lines will be corrected to be on the hour.
-                        dtvLines(lIdx).Item("GPSWorkingFlag") = YesNoType.YTYes
+                        dtvLines(lIdx).Item("GPSWorkingFlag") = YesNoType.Yes
                         dtvLines(lIdx).Item("GPSLineStartTime") = typDataEvent.StartTime
                         dtvLines(lIdx).Item("GPSOdometer") = typDataEvent.StartOdometer
                         dtvLines(lIdx).Item("GPSLocation") = typDataEvent.StartLocation
@@ -439,7 +439,7 @@ Public Class clsDataEvent
                         'Only need to backdate until the last GPS line on the screen.
                         Exit For
                     End If
-                    dtvLines(iIdx).Item("GPSWorkingFlag") = YesNoType.YTYes
+                    dtvLines(iIdx).Item("GPSWorkingFlag") = YesNoType.Yes
 
                     If dtvLines(iIdx).Item("ManualEditFlag") = 0 Then dtvLines(iIdx).Item("WorkingFlag") = dtvLines(iIdx).Item("GPSWorkingFlag")
                 Next
@@ -448,7 +448,7 @@ Public Class clsDataEvent
                 If dtvLines.Count > 0 Then
                     ' A Logoff in the same quarter takes priority over the StartRest mark.
                     If dtvLines(0).Item("GPSLineType") <> eDataEventType.Logoff Then dtvLines(0).Item("GPSLineType") = eDataEventType.StartRest
-                    dtvLines(0).Item("GPSWorkingFlag") = YesNoType.YTNo
+                    dtvLines(0).Item("GPSWorkingFlag") = YesNoType.No
                     If dtvLines(0).Item("ManualEditFlag") = 0 Then dtvLines(iIdx).Item("WorkingFlag") = dtvLines(iIdx).Item("GPSWorkingFlag")
                 End If
                 Return True
@@ -486,7 +486,7 @@ Public Class clsDataEvent
                 sWhere = "LineTime = " & typConnection.dbcConnector.Date2RowFilter(dteTime)
                 dtvLines.RowFilter = sWhere
                 If dtvLines.Count > 0 Then
-                    dtvLines(0).Item("GPSWorkingFlag") = YesNoType.YTYes
+                    dtvLines(0).Item("GPSWorkingFlag") = YesNoType.Yes
                     dtvLines(0).Item("GPSLocation") = typDataEvent.StartLocation
                     dtvLines(0).Item("GPSOdometer") = typDataEvent.StartOdometer
                     If IsDBNull(dtvLines(0).Item("GPSLineStartTime")) Or IsDBNull(dtvLines(0).Item("GPSLineEndTime")) Then
@@ -535,7 +535,7 @@ Public Class clsDataEvent
                 End If
 
                 For lIdx = 0 To iLineCount - 1
-                    dtvLines(lIdx).Item("GPSWorkingFlag") = YesNoType.YTNo
+                    dtvLines(lIdx).Item("GPSWorkingFlag") = YesNoType.No
                     If dtvLines(lIdx).Item("ManualEditFlag") = 0 Then dtvLines(lIdx).Item("WorkingFlag") = dtvLines(lIdx).Item("GPSWorkingFlag")
                     If dtvLines(lIdx).Item("LineTime") = dteTime Then
                         dtvLines(lIdx).Item("GPSLineStartTime") = typDataEvent.StartTime
@@ -707,7 +707,7 @@ Public Class clsDataEvent
 
 
                 ' Any BFMFlag value other than No selects the BFM scheme.
-                If lstWorkDiary(iDiaryIdx).BFMFlag <> DBConnector.YesNoType.YTNo Then
+                If lstWorkDiary(iDiaryIdx).BFMFlag <> DBConnector.YesNoType.No Then
                     typScheme = eFatigueScheme.BFM
                 Else
                     typScheme = eFatigueScheme.STD
@@ -756,8 +756,8 @@ Public Class clsDataEvent
                     With lstWorkDiary(iDiaryIdx).DiaryLines(iLineCtr)
                         ' Night hours count only working lines, so they are always part of the
                         ' work hours.
-                        If IsNightWork(.LineTime, typConnection) And lstWorkDiary(iDiaryIdx).DiaryLines(iLineCtr).WorkingFlag = DBConnector.YesNoType.YTYes Then dcmNightHours += 0.25
-                        If .WorkingFlag = DBConnector.YesNoType.YTYes Then
+                        If IsNightWork(.LineTime, typConnection) And lstWorkDiary(iDiaryIdx).DiaryLines(iLineCtr).WorkingFlag = DBConnector.YesNoType.Yes Then dcmNightHours += 0.25
+                        If .WorkingFlag = DBConnector.YesNoType.Yes Then
 
                             dcmWorkingHours += 0.25
                         Else
@@ -796,19 +796,19 @@ Public Class clsDataEvent
                         dtvLines(iIdx).Item("ReasonID") = 0
                         dtvLines(iIdx).Item("ReasonDesc") = ""
                         dtvLines(iIdx).Item("TimePeriod") = 0
-                        dtvLines(iIdx).Item("BreachFlag") = YesNoType.YTNo
-                        dtvLines(iIdx).Item("CompBreachFlag") = YesNoType.YTNo
+                        dtvLines(iIdx).Item("BreachFlag") = YesNoType.No
+                        dtvLines(iIdx).Item("CompBreachFlag") = YesNoType.No
 
                     ElseIf typResults.ValidResult = False Then
                         bFoundBreach = True
                         ' Industry and company breaches are exclusive. Setting one flag always
                         ' clears the other.
                         If typResults.IsIndustryBreach Then
-                            dtvLines(iIdx).Item("BreachFlag") = YesNoType.YTYes
-                            dtvLines(iIdx).Item("CompBreachFlag") = YesNoType.YTNo
+                            dtvLines(iIdx).Item("BreachFlag") = YesNoType.Yes
+                            dtvLines(iIdx).Item("CompBreachFlag") = YesNoType.No
                         Else
-                            dtvLines(iIdx).Item("CompBreachFlag") = YesNoType.YTYes
-                            dtvLines(iIdx).Item("BreachFlag") = YesNoType.YTNo
+                            dtvLines(iIdx).Item("CompBreachFlag") = YesNoType.Yes
+                            dtvLines(iIdx).Item("BreachFlag") = YesNoType.No
                         End If
                         dtvLines(iIdx).Item("ReasonID") = Val(clsFatigueReasonVar.GetValue(typResults.BreachReason, typConnection, ManageParameters.ReturnTypes.ID))
                         dtvLines(iIdx).Item("ReasonDesc") = clsFatigueReasonVar.GetValue(typResults.BreachReason, typConnection, ManageParameters.ReturnTypes.Description)
@@ -819,14 +819,14 @@ Public Class clsDataEvent
                 Next
 
                 ' HasValidated is set whether or not a breach was found.
-                typWorkDiary.HasValidated = YesNoType.YTYes
+                typWorkDiary.HasValidated = YesNoType.Yes
                 If typResults.ValidResult = False Then
                     If typResults.IsIndustryBreach Then
-                        typWorkDiary.BreachFlag = YesNoType.YTYes
-                        typWorkDiary.CompBreachFlag = YesNoType.YTNo
+                        typWorkDiary.BreachFlag = YesNoType.Yes
+                        typWorkDiary.CompBreachFlag = YesNoType.No
                     Else
-                        typWorkDiary.BreachFlag = YesNoType.YTNo
-                        typWorkDiary.CompBreachFlag = YesNoType.YTYes
+                        typWorkDiary.BreachFlag = YesNoType.No
+                        typWorkDiary.CompBreachFlag = YesNoType.Yes
                     End If
 
                     'When can a breach be found but no breach time be established? Only when the processor
@@ -1001,7 +1001,7 @@ Public Class clsDataEvent
             ' An unknown category counts as not casual, so the event is processed.
             _dtvCategories.RowFilter = "ID = " & typDriver.CategoryID
             If _dtvCategories.Count > 0 Then
-                typDetails.IsCasual = _dtvCategories(0).Item("FlagField1") = YesNoType.YTYes
+                typDetails.IsCasual = _dtvCategories(0).Item("FlagField1") = YesNoType.Yes
             Else
                 typDetails.IsCasual = False
             End If

@@ -4,7 +4,7 @@ Imports System.Drawing
 Imports DBConnector
 Imports CentralHandlerLibrary
 Imports AdvancedTextBox
-Imports LANTAVIA_Enums
+Imports ICS_Enums
 
 
 ''' <summary>
@@ -45,7 +45,7 @@ Public Class clsDebtor
            typDebtorData = typConnection.dbcConnector.GetDataSet(sSQL)
 
            Select Case typConnection.dbcConnector.DatasetIsEmpty(typDebtorData)
-           Case TrueFalseErrorType.ErrorState
+           Case TrueFalseErrorType.Error
                Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
            Case TrueFalseErrorType.False
                typDebtor = Populate_Debtor(typDebtorData, typConnection, , bGetLogo)
@@ -75,7 +75,7 @@ Public Class clsDebtor
            typABNData = typConnection.dbcConnector.GetDataSet(sSQL)
 
            Select Case typConnection.dbcConnector.DatasetIsEmpty(typABNData)
-           Case TrueFalseErrorType.ErrorState
+           Case TrueFalseErrorType.Error
                Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
            Case TrueFalseErrorType.False
                ' This assignment converts the value directly, unlike the ToString calls
@@ -106,7 +106,7 @@ Public Class clsDebtor
            dstDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
            Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-           Case TrueFalseErrorType.ErrorState
+           Case TrueFalseErrorType.Error
                Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
                Return False
            Case TrueFalseErrorType.False
@@ -447,7 +447,7 @@ Public Class clsDebtor
                Case TrueFalseErrorType.True
                    ' Debtor is not exist
 
-               Case TrueFalseErrorType.ErrorState
+               Case TrueFalseErrorType.Error
                    Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException, vbCritical)
 
                End Select
@@ -477,7 +477,7 @@ Public Class clsDebtor
            dstDataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
            Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataSet)
-           Case TrueFalseErrorType.ErrorState
+           Case TrueFalseErrorType.Error
                Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
            Case TrueFalseErrorType.False
                sValue = dstDataSet.Tables(0).Rows(0).Item(sFieldName).ToString()
@@ -628,7 +628,7 @@ Public Class clsDebtor
                    typDebtor._TradingTerms = clsParamVar.GetClass(typConnection, "TRADING_TERMS", typDebtor.TermsID)
                End With
 
-           Case TrueFalseErrorType.ErrorState
+           Case TrueFalseErrorType.Error
 
                Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
 
@@ -1375,7 +1375,7 @@ Public Class clsDebtor
 
            Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstDataset)
 
-           Case TrueFalseErrorType.ErrorState
+           Case TrueFalseErrorType.Error
 
                Call chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, vbCritical)
                Return False
@@ -1426,7 +1426,7 @@ Public Class clsDebtor
                Case TrueFalseErrorType.True
                    ' Debtor is not exist
 
-               Case TrueFalseErrorType.ErrorState
+               Case TrueFalseErrorType.Error
                    Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException, vbCritical)
 
                End Select
@@ -1493,7 +1493,7 @@ Public Class clsDebtor
            typLogoData = typConnection.dbcConnector.GetDataSet(sSQL)
 
            Select Case typConnection.dbcConnector.DatasetIsEmpty(typLogoData)
-           Case TrueFalseErrorType.ErrorState
+           Case TrueFalseErrorType.Error
                Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                Return Nothing
            Case TrueFalseErrorType.True
@@ -1524,7 +1524,7 @@ Public Class clsDebtor
            ' Only the error state returns Nothing; any other state falls through to the loop.
            ' Callers must handle Nothing as well as an empty list.
            Select Case typConnection.dbcConnector.DatasetIsEmpty(typData)
-           Case TrueFalseErrorType.ErrorState
+           Case TrueFalseErrorType.Error
                Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                Return Nothing
            End Select

@@ -330,7 +330,7 @@ Public Class clsDebtorAccountPrint
 
 				' On a query error the constructor returns before InitialiseFormats, so the format
 				' settings stay as an earlier instance loaded them.
-				If _typConnection.dbcConnector.DatasetIsEmpty(dtsDebtorChildren) = TrueFalseErrorType.Error_ Then
+				If _typConnection.dbcConnector.DatasetIsEmpty(dtsDebtorChildren) = TrueFalseErrorType.Error Then
 					_typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException())
 					Exit Sub
 				End If
@@ -422,14 +422,14 @@ Public Class clsDebtorAccountPrint
 					dtsTemp = .GetDataSet(sSQL)
 
 					Select Case .DatasetIsEmpty(dtsTemp)
-						Case TrueFalseErrorType.Error_
+						Case TrueFalseErrorType.Error
 							_typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException())
-						Case TrueFalseErrorType.False_
+						Case TrueFalseErrorType.False
 							' A missing or NULL statement keeps the previous SQL.
 							If Not IsDBNull(dtsTemp.Tables(0).Rows(0).Item("SQL_Statement")) Then
 								_sTransSQL = dtsTemp.Tables(0).Rows(0).Item("SQL_Statement")
 							End If
-						Case TrueFalseErrorType.True_
+						Case TrueFalseErrorType.True
 							'Nothing to do
 					End Select
 				End With
@@ -463,12 +463,12 @@ Public Class clsDebtorAccountPrint
 			dtsFormats = _typConnection.prmParameters.GetParamDataset(_sFormatName)
 
 			Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsFormats)
-				Case TrueFalseErrorType.Error_
+				Case TrueFalseErrorType.Error
 					_typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException())
 				' An empty parameter set keeps the formats already cached.
-				Case TrueFalseErrorType.True_
+				Case TrueFalseErrorType.True
 					'Nothing to do
-				Case TrueFalseErrorType.False_
+				Case TrueFalseErrorType.False
 
 					'Standard formats
 					_hstFormats = New Hashtable
@@ -530,7 +530,7 @@ Public Class clsDebtorAccountPrint
 			' The link and the format are re-read only when their IDs change between debtors.
 			If lParamID <> _lAltFieldID Then
 				_lAltFieldID = lParamID
-				_typAltFormatLink = _typConnection.prmParameters.GetParamClass("ALT_STATEMENT_FORMAT_LINK", SearchParam_SortByTypes.Numeric_2, lParamID)
+				_typAltFormatLink = _typConnection.prmParameters.GetParamClass("ALT_STATEMENT_FORMAT_LINK", SearchParam_SortByTypes.ID, lParamID)
 			End If
 
 			If _typAltFormatLink.ID = 0 Then
@@ -860,7 +860,7 @@ Public Class clsDebtorAccountPrint
 			If Not _bMoreToCome And bDoNoGetAgeings = False Then
 				' With no ageing row, every bucket stays at zero.
 				dtsAgeing = clsDebtorTransaction.GetAgeings(_typDebtorAccount.ID, _typPeriod.GLPeriod, _bIncludeChildren, _typConnection)
-				If _typConnection.dbcConnector.DatasetIsEmpty(dtsAgeing) = TrueFalseErrorType.False_ Then
+				If _typConnection.dbcConnector.DatasetIsEmpty(dtsAgeing) = TrueFalseErrorType.False Then
 					With dtsAgeing.Tables(0).Rows(0)
 						decTotalOutstanding = .Item("Balance")
 						decTotalCurrent = .Item("Current")
@@ -936,10 +936,10 @@ Public Class clsDebtorAccountPrint
 				_dtsTransactions = _typConnection.dbcConnector.GetDataSet(sTransSQL)
 
 				Select Case _typConnection.dbcConnector.DatasetIsEmpty(_dtsTransactions)
-					Case TrueFalseErrorType.Error_
+					Case TrueFalseErrorType.Error
 						_typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException())
 						Return ""
-					Case TrueFalseErrorType.True_
+					Case TrueFalseErrorType.True
 						' A parent with no rows counts as printed, so only children follow.
 						_bHasPrintedParent = True
 				End Select
@@ -949,7 +949,7 @@ Public Class clsDebtorAccountPrint
 			If _bHasPrintedParent = False Then
 				' The parent heading appears only when children follow, and it is not repeated on
 				' a continuation page.
-				If _typDebtorAccount.IsParent = TrueFalseType.True_ And Not _bLinesContinued And _bIncludeChildren Then
+				If _typDebtorAccount.IsParent = TrueFalseErrorType.True And Not _bLinesContinued And _bIncludeChildren Then
 					stbReturn.Append(sDebHeadXML)
 					stbReturn.Replace("%DebtorName%", HttpUtility.HtmlEncode(_typDebtorAccount.DebtorName))
 					stbReturn.Replace("%DebtorNo%", HttpUtility.HtmlEncode(_typDebtorAccount.DebtorNo))
@@ -995,10 +995,10 @@ Public Class clsDebtorAccountPrint
 						_dtsTransactions = _typConnection.dbcConnector.GetDataSet(sTransSQL)
 
 						Select Case _typConnection.dbcConnector.DatasetIsEmpty(_dtsTransactions)
-							Case TrueFalseErrorType.Error_
+							Case TrueFalseErrorType.Error
 								_typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException())
 								Return ""
-							Case TrueFalseErrorType.False_
+							Case TrueFalseErrorType.False
 								_dtvTransactions = New DataView(_dtsTransactions.Tables(0))
 
 								' A child whose heading plus 5 units does not fit is moved whole
@@ -1574,7 +1574,7 @@ Public Class clsDebtorAccountPrint
 
 			If Not _bMoreToCome And bDoNoGetAgeings = False Then
 				dtsAgeing = clsDebtorTransaction.GetAgeings(_typDebtorAccount.ID, _typPeriod.GLPeriod, _bIncludeChildren, _typConnection)
-				If _typConnection.dbcConnector.DatasetIsEmpty(dtsAgeing) = TrueFalseErrorType.False_ Then
+				If _typConnection.dbcConnector.DatasetIsEmpty(dtsAgeing) = TrueFalseErrorType.False Then
 					With dtsAgeing.Tables(0).Rows(0)
 						decTotalOutstanding = .Item("Balance")
 						decTotalCurrent = .Item("Current")
@@ -1653,17 +1653,17 @@ Public Class clsDebtorAccountPrint
 				_dtsTransactions = _typConnection.dbcConnector.GetDataSet(sTransSQL)
 
 				Select Case _typConnection.dbcConnector.DatasetIsEmpty(_dtsTransactions)
-					Case TrueFalseErrorType.Error_
+					Case TrueFalseErrorType.Error
 						_typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException())
 						Return ""
-					Case TrueFalseErrorType.True_
+					Case TrueFalseErrorType.True
 						_bHasPrintedParent = True
 				End Select
 
 			End If
 
 			If _bHasPrintedParent = False Then
-				If _typDebtorAccount.IsParent = TrueFalseType.True_ And Not _bLinesContinued And _bIncludeChildren Then
+				If _typDebtorAccount.IsParent = TrueFalseErrorType.True And Not _bLinesContinued And _bIncludeChildren Then
 					stbReturn.Append(sDebHeadXML)
 					stbReturn.Replace("%DebtorName%", HttpUtility.HtmlEncode(_typDebtorAccount.DebtorName))
 					stbReturn.Replace("%DebtorNo%", HttpUtility.HtmlEncode(_typDebtorAccount.DebtorNo))
@@ -1713,10 +1713,10 @@ Public Class clsDebtorAccountPrint
 						_dtsTransactions = _typConnection.dbcConnector.GetDataSet(sTransSQL)
 
 						Select Case _typConnection.dbcConnector.DatasetIsEmpty(_dtsTransactions)
-							Case TrueFalseErrorType.Error_
+							Case TrueFalseErrorType.Error
 								_typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException())
 								Return ""
-							Case TrueFalseErrorType.False_
+							Case TrueFalseErrorType.False
 								' A child is moved to the next page unless its heading and at
 								' least one line fit.
 								If iAvailable < iDebHeadHeight + iLineHeight Then

@@ -662,7 +662,7 @@ Public Class clsDebtorCommsDetails
                         Dim sSearchValue As String = ""
                         sSearchValue = "PRINTED"
                         Dim lParamID As Long = 0
-                        If _typConnection.prmParameters.SearchParamID("INVOICE_METHOD", ManageParameters.SearchParam_Types.spSearchTypeCode, sSearchValue, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
+                        If _typConnection.prmParameters.SearchParamID("INVOICE_METHOD", ManageParameters.SearchParam_Types.Code, sSearchValue, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
                             Dim typParam As ManageParameters.cls_Param = _typConnection.prmParameters.GetParamClass("INVOICE_METHOD", lParamID)
                             _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodIDColumnIndex) = lParamID
                             _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodColumnIndex) = typParam.Code
@@ -698,7 +698,7 @@ Public Class clsDebtorCommsDetails
             If sCode.Trim <> "" Then
                 ' Only a single exact code match is accepted. No match or several matches fall
                 ' through to the browse list, seeded with the typed text.
-                If _typConnection.prmParameters.SearchParamID("EXPORT_MAILING_TYPE", ManageParameters.SearchParam_Types.spSearchTypeCode, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
+                If _typConnection.prmParameters.SearchParamID("EXPORT_MAILING_TYPE", ManageParameters.SearchParam_Types.Code, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
                     Dim typParam As ManageParameters.cls_Param = _typConnection.prmParameters.GetParamClass("EXPORT_MAILING_TYPE", lParamID)
 
                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iExportMailingTypeIDColumnIndex) = lParamID
@@ -712,7 +712,7 @@ Public Class clsDebtorCommsDetails
                         ' needed.
                         sCode = "PRINTED"
 
-                        If _typConnection.prmParameters.SearchParamID("INVOICE_METHOD", ManageParameters.SearchParam_Types.spSearchTypeCode, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
+                        If _typConnection.prmParameters.SearchParamID("INVOICE_METHOD", ManageParameters.SearchParam_Types.Code, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
                             typParam = _typConnection.prmParameters.GetParamClass("INVOICE_METHOD", lParamID)
                             _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodIDColumnIndex) = lParamID
                             _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodColumnIndex) = typParam.Code
@@ -734,7 +734,7 @@ Public Class clsDebtorCommsDetails
 
                         If clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.ET, _typConnection, False) = False Then
                             sCode = "PRINTED"
-                            If _typConnection.prmParameters.SearchParamID("INVOICE_METHOD", ManageParameters.SearchParam_Types.spSearchTypeCode, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
+                            If _typConnection.prmParameters.SearchParamID("INVOICE_METHOD", ManageParameters.SearchParam_Types.Code, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
                                 Dim typParam As ManageParameters.cls_Param = _typConnection.prmParameters.GetParamClass("INVOICE_METHOD", lParamID)
                                 _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodIDColumnIndex) = lParamID
                                 _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodColumnIndex) = typParam.Code
@@ -801,7 +801,7 @@ Public Class clsDebtorCommsDetails
             If sCode.Trim <> "" Then
                 ' A single match fills ID, code and description; otherwise the browse list is
                 ' offered, seeded with the typed text.
-                If _typConnection.prmParameters.SearchParamID("INVOICE_METHOD", ManageParameters.SearchParam_Types.spSearchTypeCode, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
+                If _typConnection.prmParameters.SearchParamID("INVOICE_METHOD", ManageParameters.SearchParam_Types.Code, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
                     Dim typParam As ManageParameters.cls_Param = _typConnection.prmParameters.GetParamClass("INVOICE_METHOD", lParamID)
                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodIDColumnIndex) = lParamID
                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iDeliveryMethodColumnIndex) = typParam.Code
@@ -864,7 +864,7 @@ Public Class clsDebtorCommsDetails
             sCode = _grdGrid.Item(_grdGrid.CurrentRowIndex, _iEmailTypeColumnIndex).ToString
 
             If sCode.Trim <> "" Then
-                If _typConnection.prmParameters.SearchParamID("EMAIL_TYPE", ManageParameters.SearchParam_Types.spSearchTypeCode, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
+                If _typConnection.prmParameters.SearchParamID("EMAIL_TYPE", ManageParameters.SearchParam_Types.Code, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
                     Dim typParam As ManageParameters.cls_Param = _typConnection.prmParameters.GetParamClass("EMAIL_TYPE", lParamID)
                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iEmailTypeIDColumnIndex) = lParamID
                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iEmailTypeColumnIndex) = typParam.Code
@@ -917,7 +917,7 @@ Public Class clsDebtorCommsDetails
             sCode = _grdGrid.Item(_grdGrid.CurrentRowIndex, _iAttachFileFormatTypeColumnIndex).ToString
 
             If sCode.Trim <> "" Then
-                If _typConnection.prmParameters.SearchParamID("EMAIL_ATTACH_FILE_TYPE", ManageParameters.SearchParam_Types.spSearchTypeCode, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
+                If _typConnection.prmParameters.SearchParamID("EMAIL_ATTACH_FILE_TYPE", ManageParameters.SearchParam_Types.Code, sCode, lParamID, Nothing) = ManageParameters.RecordsFound.rfOneRecord Then
                     Dim typParam As ManageParameters.cls_Param = _typConnection.prmParameters.GetParamClass("EMAIL_ATTACH_FILE_TYPE", lParamID)
                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iAttachFileFormatTypeIDColumnIndex) = lParamID
                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iAttachFileFormatTypeColumnIndex) = typParam.Code

@@ -57,7 +57,7 @@ Public Class clsDebtorGLAccount
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Fail
+                Case DBConnector.TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 ' An empty result is not an error; the record keeps its defaults.
@@ -362,7 +362,7 @@ Public Class clsDebtorGLAccount
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
 
-                Case DBConnector.TrueFalseErrorType.Fail
+                Case DBConnector.TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Case DBConnector.TrueFalseErrorType.True

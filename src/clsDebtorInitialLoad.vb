@@ -24,8 +24,8 @@ Public Class clsDebtorInitialLoad
 
         Try
             ynResult = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If ynResult <> DBConnector.TrueFalseErrorType.Error_Condition Then
-                If ynResult = DBConnector.TrueFalseErrorType.False_Condition Then
+            If ynResult <> DBConnector.TrueFalseErrorType.Error Then
+                If ynResult = DBConnector.TrueFalseErrorType.False Then
                     dtrDatarow = dtsDataset.Tables(0).Rows(lRow)
                     ' ID, DebtorID, Amount and IsUpdated are converted without a null check. A
                     ' DBNull in any of them throws, and the error is reported by the Catch below.
@@ -165,7 +165,7 @@ Public Class clsDebtorInitialLoad
             sSQLStatement = sSQLStatement & " WHERE "
             sSQLStatement = sSQLStatement & " [DebtorID] = " & lDebtorID
             sSQLStatement = sSQLStatement & " AND "
-            sSQLStatement = sSQLStatement & " [IsUpdated] = " & DBConnector.YesNoType.NO
+            sSQLStatement = sSQLStatement & " [IsUpdated] = " & DBConnector.YesNoType.No
         Catch excError As Exception
             sSQLStatement = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod().Name & "'"
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, excError, MsgBoxStyle.Critical) 'An error has occurred with the Database - Contact your System Administrator
@@ -334,10 +334,10 @@ Public Class clsDebtorInitialLoad
             ' Only _lTxnTypeID is tested, but all four IDs are loaded together. They are Shared,
             ' so they are fetched once per process and reused by every later run.
             If _lTxnTypeID = 0 Then
-                _lTxnTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.LIST, CStr(7), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
-                _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.LIST, CStr(13), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
-                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.LIST, CStr(71), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
-                _lOpenStatusID = typConnection.prmParameters.GetParamID("GL_PERIOD_STATUS", ManageParameters.SearchParam_Types.LIST, CStr(1), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
+                _lTxnTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(7), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
+                _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(13), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
+                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(71), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
+                _lOpenStatusID = typConnection.prmParameters.GetParamID("GL_PERIOD_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
             End If
 
             'get period id's
@@ -406,9 +406,9 @@ Public Class clsDebtorInitialLoad
                         Dim rlkLock As cls_RecordLock = clsRecordLock.Populate(_lLockTypeID, typFDIL.DebtorID, typConnection)
                         ' Anything other than a clear False result, including an error, counts as
                         ' locked.
-                        If clsRecordLock.CheckLock(rlkLock, False, typConnection, sLockedBy) <> DBConnector.TrueFalseErrorType.False_Condition Then
+                        If clsRecordLock.CheckLock(rlkLock, False, typConnection, sLockedBy) <> DBConnector.TrueFalseErrorType.False Then
                             hsbDebtorLocked(typFDIL.DebtorID) = True
-                            clsDebtorDetails.GetDetails(typFDIL.DebtorID, sDebtorNo, sAccountName, , , , typConnection.chlHandler)
+                            clsDebtorDetails.GetDetails(typFDIL.DebtorID, sDebtorNo, sAccountName, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                             sFaultedTransactions &= vbTab & "[" & sDebtorNo & "] " & sAccountName & " locked by " & sLockedBy & vbCrLf
                         Else
                             hsbDebtorLocked(typFDIL.DebtorID) = False
@@ -422,7 +422,7 @@ Public Class clsDebtorInitialLoad
                 If sProcessSuccess = True Then
                     ' Items already posted are skipped, so running the update twice does not post
                     ' the same item again.
-                    sProcessSuccess = (typFDIL.IsUpdated = DBConnector.YesNoType.NO)
+                    sProcessSuccess = (typFDIL.IsUpdated = DBConnector.YesNoType.No)
                 End If
 
                 ' A skipped item is not treated as a failure, so its transaction is committed
@@ -449,7 +449,7 @@ Public Class clsDebtorInitialLoad
 
                     If ynOKToPost Then
                         'update is updated
-                        sSQL = GetSQL_UpdateFlag(typFDIL.ID, DBConnector.YesNoType.YES, lGLPeriodID, typConnection)
+                        sSQL = GetSQL_UpdateFlag(typFDIL.ID, DBConnector.YesNoType.Yes, lGLPeriodID, typConnection)
                         'update debtor current balance
                         sSQL &= clsDebtor.GetSQL_Update_DebtorCurrentBalance(typFDIL.DebtorID, typFDIL.Amount, typConnection)
 
@@ -616,7 +616,7 @@ Public Class clsDebtorInitialLoad
 
             ' The new transaction starts with opening balance 0 and closing balance equal to the
             ' item amount. It links back to the loading row through DocumentReferenceID.
-            typTxn.AutoAllocation = DBConnector.YesNoType.YES
+            typTxn.AutoAllocation = DBConnector.YesNoType.Yes
             typTxn.DebtorID = typLoading.DebtorID
             ' DocumentReferenceID holds the loading row's ID so the posted transaction can be
             ' traced to its source item.

@@ -315,7 +315,7 @@ Public Class clsDebtorJournal
 
             ' A reversal always sets the status back to Loaded and writes GLPeriodID 0,
             ' whatever lGLPeriodID holds. ynValue is written as given in both cases.
-            sSQL &= " [StatusID] = " & clsJournalStatus.JournalStatusID(If(bIsReverse = True, eJournalStatus.Loaded, eJournalStatus.Updated), typConnection) & ", "
+            sSQL &= " [StatusID] = " & clsJournalStatus.JournalStatusID(If(bIsReverse = True, eJournalStatus.Entered, eJournalStatus.Updated), typConnection) & ", "
             sSQL &= " [GLPeriodID] = " & If(bIsReverse = True, 0L, lGLPeriodID) & " "
 
             sSQL &= " WHERE "

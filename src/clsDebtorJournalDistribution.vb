@@ -20,7 +20,7 @@ Partial Public Class clsDebtorJournalDistribution
             ' DatasetIsEmpty has three results. Null means the check itself failed and False
             ' means there are rows. Any other result leaves the defaults untouched.
             lResult = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If lResult <> DBConnector.TrueFalseErrorType.Null Then ' No error
+            If lResult <> DBConnector.TrueFalseErrorType.Error Then ' No error
                 If lResult = DBConnector.TrueFalseErrorType.[False] Then ' Not empty dataset
                     
                     Dim dtrRow As DataRow = dtsDataset.Tables(0).Rows(lRow)
@@ -224,7 +224,7 @@ Partial Public Class clsDebtorJournalDistribution
 
             lErr = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case lErr
-                Case DBConnector.TrueFalseErrorType.Null ' Error
+                Case DBConnector.TrueFalseErrorType.Error ' Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.[False] ' Not empty dataset
                     lResult = dtsDataset.Tables(0).Rows(0)("CustomGroupID")

@@ -31,17 +31,17 @@ Public Class clsDebtorJournalUpdate
             ' Only the first ID guards the block. If it resolves to 0, all five lookups run
             ' again in the next constructor.
             If _lJournalTxnTypeID = 0 Then
-                _lJournalTxnTypeID = CLng(_typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.ParamValue, _
-                                                                                  CStr(6), ManageParameters.SearchParam_SortByTypes.ParamSequence))
-                _lReverseJournalTxnTypeID = CLng(_typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.ParamValue, _
-                                                                                         CStr(12), ManageParameters.SearchParam_SortByTypes.ParamSequence))
-                _lDocTypeID = CLng(_typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.ParamValue, _
-                                                                           CStr(12), ManageParameters.SearchParam_SortByTypes.ParamSequence))
-                _lLockTypeID = CLng(_typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.ParamValue, _
-                                                                            CStr(31), ManageParameters.SearchParam_SortByTypes.ParamSequence))
+                _lJournalTxnTypeID = CLng(_typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, _
+                                                                                  CStr(6), ManageParameters.SearchParam_SortByTypes.ID))
+                _lReverseJournalTxnTypeID = CLng(_typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, _
+                                                                                         CStr(12), ManageParameters.SearchParam_SortByTypes.ID))
+                _lDocTypeID = CLng(_typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, _
+                                                                           CStr(12), ManageParameters.SearchParam_SortByTypes.ID))
+                _lLockTypeID = CLng(_typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, _
+                                                                            CStr(31), ManageParameters.SearchParam_SortByTypes.ID))
 
-                _lInvoiceDocTypeID = CLng(_typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.ParamValue, _
-                                                                                  CStr(1), ManageParameters.SearchParam_SortByTypes.ParamSequence))
+                _lInvoiceDocTypeID = CLng(_typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, _
+                                                                                  CStr(1), ManageParameters.SearchParam_SortByTypes.ID))
             End If
         Catch ex As Exception
             ' The instance is still created after an error, and the shared IDs may stay 0.
@@ -219,9 +219,9 @@ Public Class clsDebtorJournalUpdate
             If bRes = True Then bRes = InsertYearlyMovement(typJournal, typCalendar)
 
             If bIsReverse = False Then
-                eAuditSourceName = EnumAuditLog_SourceName.clsDebtorJournalUpdate_9
+                eAuditSourceName = EnumAuditLog_SourceName.Debtor_Journal_Update
             Else
-                eAuditSourceName = EnumAuditLog_SourceName.clsDebtorJournalReverse_14
+                eAuditSourceName = EnumAuditLog_SourceName.Debtor_Journal_Reverse
             End If
 
             ' Written only on success, so a rolled-back journal leaves no audit entry.

@@ -15,7 +15,7 @@ Public Class clsDebtorPaymentNote
         Dim drwDataRow As DataRow
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.FalseType
+                Case DBConnector.TrueFalseErrorType.False
                     drwDataRow = dtsDataset.Tables(0).Rows(lRow)
                     With drwDataRow
                         typRecord.ID = CLng(.Item("ID"))

@@ -23,11 +23,11 @@ Public Class clsDebtorTransaction
         Try
             ' An empty dataset falls through with no message.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Err_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                                         typConnection.dbcConnector.GetErrorException, _
                                         MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.None
+                Case TrueFalseErrorType.False
                     ' If the dataset isn't empty...
                     With dtsDataset.Tables(0).Rows(lRow)
                         typItem.ID = .Item("ID")
@@ -328,11 +328,11 @@ Public Class clsDebtorTransaction
             Dim tmpDS As DataSet = typConnection.dbcConnector.GetDataSet(sTmpConditionSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(tmpDS)
-                Case TrueFalseErrorType.Err_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                                  typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return "-1"
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
 
                 Case Else
                     Dim rowCnt As Integer
@@ -567,17 +567,17 @@ Public Class clsDebtorTransaction
             Dim dtsTmp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTmp)
-                Case TrueFalseErrorType.Err_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                          typConnection.dbcConnector.GetErrorException, _
                          MsgBoxStyle.Critical)
                     Return dtsData
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                                                 "SQL Statement for Debtor ATB not found.", _
                                                 MsgBoxStyle.Critical)
                     Return dtsData
-                Case TrueFalseErrorType.None
+                Case TrueFalseErrorType.False
                     'Assign SQL Statement
                     sSQL = dtsTmp.Tables(0).Rows(0).Item("SQL_Statement").ToString
 
@@ -614,10 +614,10 @@ Public Class clsDebtorTransaction
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.Err_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                         typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.None
+                Case TrueFalseErrorType.False
 
                     Dim dtbData As DataTable = dtsData.Tables(0)
 
@@ -675,17 +675,17 @@ Public Class clsDebtorTransaction
             Dim dtsTmp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTmp)
-                Case TrueFalseErrorType.Err_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                          typConnection.dbcConnector.GetErrorException, _
                          MsgBoxStyle.Critical)
                     Return dtsData
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                                                 "SQL Statement for Debtor ATB not found.", _
                                                 MsgBoxStyle.Critical)
                     Return dtsData
-                Case TrueFalseErrorType.None
+                Case TrueFalseErrorType.False
                     'SQL Statement
                     sSQL = dtsTmp.Tables(0).Rows(0).Item("SQL_Statement").ToString
 
@@ -732,7 +732,7 @@ Public Class clsDebtorTransaction
             If sPeriod.Trim.Length = 6 Then
                 Select Case eAgeing
                     ' These two ageings use the period unchanged.
-                    Case eDebtorAcctTxnAgeing.Current, eDebtorAcctTxnAgeing.TotalOutstanding
+                    Case eDebtorAcctTxnAgeing.Current, eDebtorAcctTxnAgeing.AccountBalance
                         Return sPeriod
                     Case Else
                         iYear = Val(Mid(sTmpPeriod, 1, 4))
@@ -773,10 +773,10 @@ Public Class clsDebtorTransaction
 
                 'Ensure that there are results in the dataset.
                 Select Case .DatasetIsEmpty(dtsData)
-                    Case TrueFalseErrorType.Err_Occurred
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                              .GetErrorException, MsgBoxStyle.Critical)
-                    Case TrueFalseErrorType.None
+                    Case TrueFalseErrorType.False
                         'POPULATE MTDINVOICES
                         With dtsData.Tables(0).Rows(lRow)
 
@@ -873,10 +873,10 @@ Public Class clsDebtorTransaction
 
                 'Ensure that there are results in the dataset.
                 Select Case .DatasetIsEmpty(dtsData)
-                    Case TrueFalseErrorType.Err_Occurred
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                              .GetErrorException, MsgBoxStyle.Critical)
-                    Case TrueFalseErrorType.None
+                    Case TrueFalseErrorType.False
                         ' A NULL balance leaves the result at 0.
                         If IsDBNull(dtsData.Tables(0).Rows(0).Item("OpeningBalance")) = False Then
                             GetOpeningBalance = Val(dtsData.Tables(0).Rows(0).Item("OpeningBalance").ToString)
@@ -1073,11 +1073,11 @@ Public Class clsDebtorTransaction
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.Err_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.None
+                Case TrueFalseErrorType.False
                     ' With several matching rows, only the first is read.
                     With dtsData.Tables(0).Rows(0)
                         decOriginalValue = .Item("OriginalAmount")

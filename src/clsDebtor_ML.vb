@@ -206,14 +206,14 @@ Public Class clsDebtor_ML
             ' INVALID means the query itself failed, as opposed to NO_RECS.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typDS)
 
-                Case DBConnector.DatasetValidity.INVALID
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.DatasetValidity.NO_RECS
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case DBConnector.DatasetValidity.VALID_RECS
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
             End Select

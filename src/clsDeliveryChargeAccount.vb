@@ -6,7 +6,7 @@ Public Class clsDeliveryChargeAccount
     ''' statement starts with a space, so they can be joined with no separator. An empty list gives
     ''' an empty string. After any error the handler is called and Nothing is returned.
     ''' </summary>
-    Public Shared Function SaveDebtorDeliveryChargeAccountDetails(ByVal typDeliveryChargeAccounts As List(Of DBStructure.cls_DeliveryChargeAccount), ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As String
+    Public Shared Function SaveDebtorDeliveryChargeAccountDetails(ByVal typDeliveryChargeAccounts As List(Of DBStructure.cls_DeliveryChargeAccount), ByVal typConnection As clsConnectionVars) As String
         Try
 
             Dim strSQL As New StringBuilder
@@ -36,7 +36,7 @@ Public Class clsDeliveryChargeAccount
     ''' Leaves DateCreated and CreatedByID untouched, so the original creation stamp survives. Only
     ''' the last-update stamp moves to the current time and user.
     ''' </summary>
-    Private Shared Function GetSQL_Update_DeliveryChargeAccount(ByVal typdeliveryChargeAccount As DBStructure.cls_DeliveryChargeAccount, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars)
+    Private Shared Function GetSQL_Update_DeliveryChargeAccount(ByVal typdeliveryChargeAccount As DBStructure.cls_DeliveryChargeAccount, ByVal typConnection As clsConnectionVars)
 
         Try
             Dim strSQL As New StringBuilder
@@ -56,7 +56,7 @@ Public Class clsDeliveryChargeAccount
         End Try
     End Function
 
-    Private Shared Function GetSQL_Insert_DeliveryChargeAccount(ByVal typdeliveryChargeAccount As DBStructure.cls_DeliveryChargeAccount, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars)
+    Private Shared Function GetSQL_Insert_DeliveryChargeAccount(ByVal typdeliveryChargeAccount As DBStructure.cls_DeliveryChargeAccount, ByVal typConnection As clsConnectionVars)
         Try
             Dim strSQL As New StringBuilder
             ' Both the created and last-updated stamps get the current time and user, so a new row
@@ -80,7 +80,7 @@ Public Class clsDeliveryChargeAccount
         End Try
     End Function
 
-    Private Shared Function GetSQL_Delete_DeliveryChargeAccount(ByVal typdeliveryChargeAccount As DBStructure.cls_DeliveryChargeAccount, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars)
+    Private Shared Function GetSQL_Delete_DeliveryChargeAccount(ByVal typdeliveryChargeAccount As DBStructure.cls_DeliveryChargeAccount, ByVal typConnection As clsConnectionVars)
         Try
             Dim strSQL As New StringBuilder
 
@@ -102,7 +102,7 @@ End Class
     <Serializable()> _
 Public Class cls_DeliveryChargeAccount
         Public ID As Int64
-        Public ReferenceTypeEnum As ICS_Enums.enumDeliveryChargeReferenceType
+        Public ReferenceTypeEnum As enumDeliveryChargeReferenceType
         Public ReferenceID As Int64
         Public ChargeAccountID As Int64
         Public CalculateAccountID As Int64

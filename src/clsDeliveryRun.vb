@@ -16,7 +16,7 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.HasData
+                Case TrueFalseErrorType.False
 
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
 
@@ -390,9 +390,9 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.HasData
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.NoData
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -473,9 +473,9 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.NoData
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.HasData
+                Case TrueFalseErrorType.False
                     ' More than one match returns False rather than picking one.
                     If dtsDataset.Tables(0).Rows.Count > 1 Then Return False
 
@@ -509,8 +509,8 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return dteStartDate
-                Case TrueFalseErrorType.NoData
-                Case TrueFalseErrorType.HasData
+                Case TrueFalseErrorType.True
+                Case TrueFalseErrorType.False
                     ' A NULL schedule date returns Nothing (1/1/0001). An error, an empty result
                     ' or an exception returns dteStartDate unchanged.
                     If IsDBNull(dtsDataset.Tables(0).Rows(0).Item("SchedDate")) Then
@@ -560,8 +560,8 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.NoData
-                Case TrueFalseErrorType.HasData
+                Case TrueFalseErrorType.True
+                Case TrueFalseErrorType.False
 
                     typReturnStructure = Populate_DeliveryRun(dtsDataset, typConnection)
 
@@ -674,7 +674,7 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsManifest)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.HasData
+                Case TrueFalseErrorType.False
 
                     ' The first manifest in returned row order that has room wins. The query has
                     ' no ORDER BY, so when several fit, which one is chosen is not fixed.
@@ -713,9 +713,9 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
                         Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsAssignedWC)
                             Case TrueFalseErrorType.Error
                                 'NOTHING TO DO
-                            Case TrueFalseErrorType.NoData
+                            Case TrueFalseErrorType.True
                                 'NOTHING TO DO
-                            Case TrueFalseErrorType.HasData
+                            Case TrueFalseErrorType.False
                                 dblConAssignedWeight = CDec(dtsAssignedWC.Tables(0).Rows(0).Item("TotalWeight"))
                                 dblConAssignedCubic = CDec(dtsAssignedWC.Tables(0).Rows(0).Item("TotalCubic"))
                         End Select
@@ -736,9 +736,9 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
                         Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsAssignedFleetCapacity)
                             Case TrueFalseErrorType.Error
                                 'NOTHING TO DO
-                            Case TrueFalseErrorType.NoData
+                            Case TrueFalseErrorType.True
                                 'NOTHING TO DO
-                            Case TrueFalseErrorType.HasData
+                            Case TrueFalseErrorType.False
                                 dblManifestCapacityWeight = CDec(dtsAssignedFleetCapacity.Tables(0).Rows(0).Item("Weight"))
                                 dblManifestCapacityCubic = CDec(dtsAssignedFleetCapacity.Tables(0).Rows(0).Item("Cubic"))
                         End Select
@@ -754,7 +754,7 @@ Public Class clsDeliveryRun : Implements AdvancedTextBox.iGetDetails
 
                     Next
 
-                Case TrueFalseErrorType.NoData
+                Case TrueFalseErrorType.True
                     ' When there is no proposed manifest for this run and date, the order counts
                     ' as having room. lPreferManifestID is left unchanged.
                     Return True

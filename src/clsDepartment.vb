@@ -230,7 +230,7 @@ Public Class clsDepartment
             strSQL = GetSQL_WMS_Department(typConnection, sSearchClause)
             Dim dataSet As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dataSet)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.False
@@ -263,7 +263,7 @@ Public Class clsDepartment
             Dim dataSet As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Dim Department As cls_WMS_Department
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dataSet)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.False
@@ -289,7 +289,7 @@ Public Class clsDepartment
             strSQL = GetSQL_WMS_Department(typConnection, " WHERE [Code] = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND [ID] <> " & lExceptID)
             Dim dataSet As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dataSet)
-                Case DBConnector.TrueFalseErrorType.Failure
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
@@ -340,7 +340,7 @@ Public Class clsDepartment
             sdb.AppendLine("SELECT * FROM Children")
             Dim dataSet As DataSet = typConnection.dbcConnector.GetDataSet(sdb.ToString)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dataSet)
-                Case DBConnector.TrueFalseErrorType.Failure
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.False
@@ -381,7 +381,7 @@ Public Class clsDepartment
             sdb.AppendLine("SELECT * FROM Children")
             Dim dataSet As DataSet = typConnection.dbcConnector.GetDataSet(sdb.ToString)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dataSet)
-                Case DBConnector.TrueFalseErrorType.Failure
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.False

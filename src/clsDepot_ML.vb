@@ -187,14 +187,14 @@ Public Class clsDepot_ML
       Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
         ' Unknown means the query could not be evaluated; the error is reported and False is
         ' returned.
-        Case DB.Connector.DataSetResult.Unknown
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
           typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
           Return False
-        Case DB.Connector.DataSetResult.IsEmpty
-          Return True
-        Case DB.Connector.DataSetResult.IsNotEmpty
+        Case DBConnector.TrueFalseErrorType.True
           Return False
+        Case DBConnector.TrueFalseErrorType.False
+          Return True
       End Select
 
     Catch ex As Exception

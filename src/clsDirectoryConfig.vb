@@ -19,12 +19,12 @@ Public Class clsDirectoryConfig
     ''' </summary>
     Private Shared _dicDirectoryType As New Dictionary(Of Integer, Long)
 
-    Private Shared Function GetDirectoryTypeID(ByVal eType As ICS_Enums.eDirectoryType, ByVal typConnection As clsConnectionVars) As Long
+    Private Shared Function GetDirectoryTypeID(ByVal eType As eDirectoryType, ByVal typConnection As clsConnectionVars) As Long
         Try
             ' Each type is looked up once. Val turns a non-numeric ID into 0, and that 0 is
             ' cached like any other. If the lookup throws, nothing is cached and the function
             ' returns 0.
-            If _dicDirectoryType.ContainsKey(eType) = False Then _dicDirectoryType.Add(eType, Val(typConnection.prmParameters.GetParamID("DIRECTORY_TYPE", ManageParameters.SearchParam_Types.SearchParam_Types_ENUM, eType, ManageParameters.SearchParam_SortByTypes.SearchParam_SortByTypes_Default)))
+            If _dicDirectoryType.ContainsKey(eType) = False Then _dicDirectoryType.Add(eType, Val(typConnection.prmParameters.GetParamID("DIRECTORY_TYPE", ManageParameters.SearchParam_Types.NumField1, eType, ManageParameters.SearchParam_SortByTypes.ID)))
             Return _dicDirectoryType.Item(eType)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -35,7 +35,7 @@ Public Class clsDirectoryConfig
     ''' Returns the trimmed path with a trailing backslash, for example " C:\Data " becomes
     ''' "C:\Data\". Returns "" when no row exists, the path is blank, or an error occurs.
     ''' </summary>
-    Public Shared Function GetDirectoryPath(ByVal eType As ICS_Enums.eDirectoryType, ByVal typConnection As clsConnectionVars) As String
+    Public Shared Function GetDirectoryPath(ByVal eType As eDirectoryType, ByVal typConnection As clsConnectionVars) As String
         Dim sResult As String = ""
         Try
             Dim typConfig As cls_DirectoryConfig = Nothing
@@ -83,7 +83,7 @@ Public Class clsDirectoryConfig
     ''' Resolves the type ID through the cache. Returns an empty record (ID 0, path "") when no
     ''' row exists or on error.
     ''' </summary>
-    Public Shared Function GetDirectoryConfig(ByVal eType As ICS_Enums.eDirectoryType, ByVal typConnection As clsConnectionVars) As cls_DirectoryConfig
+    Public Shared Function GetDirectoryConfig(ByVal eType As eDirectoryType, ByVal typConnection As clsConnectionVars) As cls_DirectoryConfig
         Dim typDirectoryConfig As New cls_DirectoryConfig
         Try
             typDirectoryConfig = GetDirectoryConfig(clsDirectoryConfig.GetDirectoryTypeID(eType, typConnection), typConnection)

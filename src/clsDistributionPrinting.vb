@@ -1005,7 +1005,7 @@ Public Class clsDistributionPrinting
             dtsDistribution = typConnection.dbcConnector.GetDataSet(sSQL)
             ' Only an error is reported. An empty result is returned as it is.
             tfetTrueFalseCode = typConnection.dbcConnector.DatasetIsEmpty(dtsDistribution)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End If
         Catch ex As Exception
@@ -1075,7 +1075,7 @@ Public Class clsDistributionPrinting
 
             dtsInvoiceDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsInvoiceDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsInvoiceDetails, "")
@@ -1115,7 +1115,7 @@ Public Class clsDistributionPrinting
             sSQL &= " [FMS_CashReceiptsHeader].[ID] = " & lCashReceiptID
             dtsDebDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsDebDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsDebDetails, "")
@@ -1170,7 +1170,7 @@ Public Class clsDistributionPrinting
             End If
             dtsJournalDtl = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsJournalDtl)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsJournalDtl, "")
@@ -1210,7 +1210,7 @@ Public Class clsDistributionPrinting
 
             dtsCredInvDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsCredInvDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsCredInvDetails, "")
@@ -1249,7 +1249,7 @@ Public Class clsDistributionPrinting
 
             dtsCredPayDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsCredPayDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsCredPayDetails, "")
@@ -1287,7 +1287,7 @@ Public Class clsDistributionPrinting
 
             dtsCredJournalDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsCredJournalDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsCredJournalDetails, "")
@@ -1327,7 +1327,7 @@ Public Class clsDistributionPrinting
 
             dtsDebJournalDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsDebJournalDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsDebJournalDetails, "")
@@ -1364,7 +1364,7 @@ Public Class clsDistributionPrinting
             sSQL &= " [ID] = " & lReconciliationExtraID
             dtsReconDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsReconDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsReconDetails, "")
@@ -1400,7 +1400,7 @@ Public Class clsDistributionPrinting
             sSQL &= " [ID] = " & lPromptPaymentID
             dtsPromptPayDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsPromptPayDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsPromptPayDetails, "")
@@ -1438,7 +1438,7 @@ Public Class clsDistributionPrinting
             sSQL &= " [AMS_Depr].[ID] = " & lAssetDeprID
             dtsAssetDeprDetails = _typConnection.dbcConnector.GetDataSet(sSQL)
             tfetTrueFalseCode = _typConnection.dbcConnector.DatasetIsEmpty(dtsAssetDeprDetails)
-            If tfetTrueFalseCode = TrueFalseErrorType.Errored Then
+            If tfetTrueFalseCode = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsAssetDeprDetails, "")

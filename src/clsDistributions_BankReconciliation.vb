@@ -467,7 +467,7 @@ ExitRoutine:
 
             ' Only a query error stops here. An empty result goes on to execute the SQL built
             ' below.
-            If typConnection.dbcConnector.DatasetIsEmpty(typDS) = YesNoType.GeneralError Then
+            If typConnection.dbcConnector.DatasetIsEmpty(typDS) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Return False
             End If
@@ -514,7 +514,7 @@ ExitRoutine:
             typDS = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typDS)
-                Case YesNoType.GeneralError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return True 'if error assume it exists so no updating if occurs
                 Case YesNoType.No

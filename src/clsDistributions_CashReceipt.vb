@@ -28,17 +28,17 @@ Public Class clsDistributions_CashReceipt
                     eGLPeriodStatusField.PeriodStatus) = False Then Exit Function
 
             lJournalTypeID = CLng(typConnection.prmParameters.GetParamID("JOURNAL_TYPE", ,
-                            CStr(5), SearchParam_SortByTypes.sByValue))
+                            CStr(5), SearchParam_SortByTypes.ID))
 
             If lJournalTypeID < 1 Then Exit Function
 
             lReviewProcessStatusID = CLng(typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ,
-                            CStr(1), SearchParam_SortByTypes.sByValue))
+                            CStr(1), SearchParam_SortByTypes.ID))
 
             If lReviewProcessStatusID < 1 Then Exit Function
 
             With GetSaveJournalHeader
-                .Active = YesNoType.Yes
+                .Active = DBConnector.YesNoType.Yes
                 .CreatedByID = typConnection.chlHandler.UserID
                 .CreatedDate = Now
                 .ApprovedByID = typConnection.chlHandler.UserID
@@ -90,7 +90,7 @@ Public Class clsDistributions_CashReceipt
             Dim j_ID As Long = 0
 
             lDocTypeID = CLng(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ,
-                                            CStr(3), SearchParam_SortByTypes.sByValue))
+                                            CStr(3), SearchParam_SortByTypes.ID))
 
             prgProgress.Value = 0
             prgProgress.Maximum = dtlTable.Rows.Count
@@ -181,7 +181,7 @@ Public Class clsDistributions_CashReceipt
                         ' header update.
                         lGLPeriodID = typCR.GLPeriodID
 
-                        If typCR.IsDistributed = YesNoType.No Then
+                        If typCR.IsDistributed = DBConnector.YesNoType.No Then
 
                             If typCR.ReceiptDate > dtDate Then
                                 dtDate = typCR.ReceiptDate
@@ -212,7 +212,7 @@ Public Class clsDistributions_CashReceipt
 
                             ' The flag update shares a batch with the line inserts, so both
                             ' succeed or fail together.
-                            strSQL = strSQL & clsCashReceiptsHeader.GetSQL_UpdateCashReceiptDistributedFlag(lRecID, YesNoType.Yes, typConnection) & vbNewLine & vbNewLine
+                            strSQL = strSQL & clsCashReceiptsHeader.GetSQL_UpdateCashReceiptDistributedFlag(lRecID, DBConnector.YesNoType.Yes, typConnection) & vbNewLine & vbNewLine
 
                             bolOK = typConnection.dbcConnector.ExecTransaction(strSQL)
 
@@ -327,7 +327,7 @@ Public Class clsDistributions_CashReceipt
 
             dtlDist = typConnection.dbcConnector.GetDataSet(strSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtlDist) = True Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtlDist) = DBConnector.TrueFalseErrorType.True Then
 
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
@@ -341,7 +341,7 @@ Public Class clsDistributions_CashReceipt
 
                 lCR_ID = CLng(dtlDist.Tables(0).Rows(intLoop)("DocumentRefID"))
 
-                strSQL = strSQL & clsCashReceiptsHeader.GetSQL_UpdateCashReceiptDistributedFlag(lCR_ID, YesNoType.No, typConnection) & vbNewLine & vbNewLine
+                strSQL = strSQL & clsCashReceiptsHeader.GetSQL_UpdateCashReceiptDistributedFlag(lCR_ID, DBConnector.YesNoType.No, typConnection) & vbNewLine & vbNewLine
 
             Next
 

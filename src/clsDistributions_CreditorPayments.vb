@@ -26,7 +26,7 @@ Public Class clsDistributions_CreditorPayments
             Dim lngLastJournalHeaderID As Long = 0
             Dim lngDocumentRefType As Long
 
-            lngDocumentRefType = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.intId, CStr(eDistributionSetupDocumentRefType.Creditor_Payment), SearchParam_SortByTypes.intId)
+            lngDocumentRefType = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, CStr(eDocumentReferenceType.Creditor_Payment), SearchParam_SortByTypes.ID)
 
             prgProgress.Value = 0
             prgProgress.Maximum = dtlTable.Rows.Count
@@ -82,7 +82,7 @@ Public Class clsDistributions_CreditorPayments
                             For Each pa In typCreditorPaymentsHeader.Adjustments
                                 ' Only adjustments marked as not additional count towards the
                                 ' header side of the balance check.
-                                If pa.Additional = YesNoType.No Then
+                                If pa.Additional = DBConnector.YesNoType.No Then
                                     decPaymentAdjusted = decPaymentAdjusted + pa.Amount
                                 End If
                             Next
@@ -121,7 +121,7 @@ Public Class clsDistributions_CreditorPayments
                                     ' The distributed flag is sent in the same batch as this
                                     ' payment's distribution rows. Both therefore commit or
                                     ' roll back together with the journal.
-                                    strBalancedSQL = strBalancedSQL & clsCreditorPaymentsHeader.GetSQL_UpdateCreditorPaymentsDistributedFlag(lngDocID, YesNoType.Yes, typConnection) & VbNewLine & vbNewLine
+                                    strBalancedSQL = strBalancedSQL & clsCreditorPaymentsHeader.GetSQL_UpdateCreditorPaymentsDistributedFlag(lngDocID, DBConnector.YesNoType.Yes, typConnection) & VbNewLine & vbNewLine
                                     blnGenerateJournals = typConnection.dbcConnector.ExecTransaction(strBalancedSQL)
                                     If blnGenerateJournals = False Then Exit For
                                     lngRowsPerformed += 1
@@ -205,13 +205,13 @@ Public Class clsDistributions_CreditorPayments
                 Exit Try
             End If
 
-            Dim lngJournalType As Long = typConnection.prmParameters.GetParamID("JOURNAL_TYPE", SearchParam_Types.intId, CStr(eJournalType.Mass_Transactions_Journal), SearchParam_SortByTypes.intId)
+            Dim lngJournalType As Long = typConnection.prmParameters.GetParamID("JOURNAL_TYPE", SearchParam_Types.NumField1, CStr(eJournalType.Mass_Transactions_Journal), SearchParam_SortByTypes.ID)
             If lngJournalType < 1 Then Exit Try
 
-            Dim lngProcessStatus As Long = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", SearchParam_Types.intId, CStr(eJournalReviewProcessStatus.Complete), SearchParam_SortByTypes.intId)
+            Dim lngProcessStatus As Long = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", SearchParam_Types.NumField1, CStr(eJournalReviewProcessStatus.Posted), SearchParam_SortByTypes.ID)
             If lngProcessStatus < 1 Then Exit Try
 
-            typJournal.Active = YesNoType.Yes
+            typJournal.Active = DBConnector.YesNoType.Yes
             typJournal.CreatedByID = typConnection.chlHandler.UserID
             typJournal.CreatedDate = Now
             typJournal.ApprovedByID = typConnection.chlHandler.UserID
@@ -301,7 +301,7 @@ Public Class clsDistributions_CreditorPayments
             strSQL = ""
             For intRow = 0 To dstProcess.Tables(0).Rows.Count - 1
                 lngDocID = CLng(dstProcess.Tables(0).Rows(intRow).Item("DocumentRefID"))
-                strSQL = strSQL & clsCreditorPaymentsHeader.GetSQL_UpdateCreditorPaymentsDistributedFlag(lngDocID, YesNoType.No, typConnection) & VbNewLine & vbNewLine
+                strSQL = strSQL & clsCreditorPaymentsHeader.GetSQL_UpdateCreditorPaymentsDistributedFlag(lngDocID, DBConnector.YesNoType.No, typConnection) & VbNewLine & vbNewLine
             Next
             If strSQL = "" Then
                 blnSQLSuccess = True

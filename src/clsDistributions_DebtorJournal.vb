@@ -54,7 +54,7 @@ Public Class clsDistributions_DebtorJournal
 
             ' Resolved once, then stamped as DocumentTypeID on every distribution line so
             ' CancelJournal can find the source documents again.
-            lDocTypeID = CLng(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", , CStr(12), SearchParam_SortByTypes.sByValue))
+            lDocTypeID = CLng(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", , CStr(12), SearchParam_SortByTypes.ID))
 
             bolOK = typConnection.dbcConnector.BeginTransaction()
 
@@ -94,7 +94,7 @@ Public Class clsDistributions_DebtorJournal
 
                     ' Already-distributed rows are skipped. They add nothing to lCount or the
                     ' progress bar, so the bar can finish short of its maximum.
-                    If typDebtorJournal.IsDistributed = YesNoType.No Then
+                    If typDebtorJournal.IsDistributed = DBConnector.YesNoType.No Then
 
                         ' dtDate starts at Date.MinValue, so this keeps the latest journal date
                         ' seen.
@@ -118,7 +118,7 @@ Public Class clsDistributions_DebtorJournal
 
                         ' The flag update goes in the same batch as the line inserts, so a failed
                         ' batch never leaves a journal flagged without its lines.
-                        strSQL = strSQL & clsDebtorJournal.GetSQL_UpdateJournalDistributedFlag(lRecID, YesNoType.Yes, typConnection) & vbNewLine & vbNewLine
+                        strSQL = strSQL & clsDebtorJournal.GetSQL_UpdateJournalDistributedFlag(lRecID, DBConnector.YesNoType.Yes, typConnection) & vbNewLine & vbNewLine
 
                         bolOK = typConnection.dbcConnector.ExecTransaction(strSQL)
 
@@ -220,17 +220,17 @@ Public Class clsDistributions_DebtorJournal
                     eGLPeriodStatusField.PeriodStatus) = False Then Exit Function
 
             lJournalTypeID = CLng(typConnection.prmParameters.GetParamID("JOURNAL_TYPE", ,
-                            CStr(6), SearchParam_SortByTypes.sByValue))
+                            CStr(6), SearchParam_SortByTypes.ID))
 
             If lJournalTypeID < 1 Then Exit Function
 
             lReviewProcessStatusID = CLng(typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ,
-                            CStr(1), SearchParam_SortByTypes.sByValue))
+                            CStr(1), SearchParam_SortByTypes.ID))
 
             If lReviewProcessStatusID < 1 Then Exit Function
 
             With GetJournalHeader
-                .Active = YesNoType.Yes
+                .Active = DBConnector.YesNoType.Yes
                 .CreatedByID = typConnection.chlHandler.UserID
                 .CreatedDate = Now
                 .ApprovedByID = typConnection.chlHandler.UserID
@@ -301,7 +301,7 @@ Public Class clsDistributions_DebtorJournal
                 With typJournal.JournalDistributions(intLoop)
 
                     typJrnlDistDet = New cls_FMS_DistributionDetail
-                    GetDistribution(intLoop) = typJrnlDistDet
+                    GetDistribution.SetValue(typJrnlDistDet, intLoop)
 
                     typJrnlDistDet.Amount = CDec(.Amount)
                     typJrnlDistDet.DocumentDate = typJournal.JournalDate
@@ -350,7 +350,7 @@ Public Class clsDistributions_DebtorJournal
 
             dtlDist = typConnection.dbcConnector.GetDataSet(strSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtlDist) = True Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtlDist) = DBConnector.TrueFalseErrorType.True Then
 
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
@@ -364,7 +364,7 @@ Public Class clsDistributions_DebtorJournal
 
                 lPARecID = CLng(dtlDist.Tables(0).Rows(intLoop)("DocumentRefID"))
 
-                strSQL = strSQL & clsDebtorJournal.GetSQL_UpdateJournalDistributedFlag(lPARecID, YesNoType.No, typConnection) & vbNewLine & vbNewLine
+                strSQL = strSQL & clsDebtorJournal.GetSQL_UpdateJournalDistributedFlag(lPARecID, DBConnector.YesNoType.No, typConnection) & vbNewLine & vbNewLine
 
             Next
 

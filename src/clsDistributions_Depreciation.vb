@@ -40,7 +40,7 @@ Public Class clsDistributions_Depreciation
             ' Reset first so the caller sees 0 when the header is never inserted.
             lPreviewJournalHeaderID = 0
 
-            lDocTypeID = CLng(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.ParamName, CStr(17), SearchParam_SortByTypes.SortBy_Description))
+            lDocTypeID = CLng(typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, CStr(17), SearchParam_SortByTypes.ID))
 
             If (bHasSummary) Then
                 ' When a summary row is present it is left out of the progress total, which
@@ -122,7 +122,7 @@ Public Class clsDistributions_Depreciation
                             lAssetDeprID = CLng(dtvDataView.Table.Rows(i).Item("ID"))
                             ' Each row is flagged distributed in the same batch that inserts
                             ' its lines.
-                            sSQL = sSQL & clsAssetDepreciation.GetSQL_UpdateDepreciationDistributedFlag(lAssetDeprID, YesNoType.Y_YES, typConnection) & ControlChars.NewLine & ControlChars.NewLine
+                            sSQL = sSQL & clsAssetDepreciation.GetSQL_UpdateDepreciationDistributedFlag(lAssetDeprID, DBConnector.YesNoType.Yes, typConnection) & ControlChars.NewLine & ControlChars.NewLine
                             bolRetValue = typConnection.dbcConnector.ExecTransaction(sSQL)
                             lUpdatedRowCount = lUpdatedRowCount + 1
 
@@ -211,7 +211,7 @@ Public Class clsDistributions_Depreciation
             sSQL = ""
             For i = 0 To dsDistr.Tables(0).Rows.Count - 1
                 lAssetDeprID = CLng(dsDistr.Tables(0).Rows(i).Item("DocumentRefID"))
-                sSQL = sSQL & clsAssetDepreciation.GetSQL_UpdateDepreciationDistributedFlag(lAssetDeprID, YesNoType.Y_NO, typConnection) & ControlChars.NewLine & ControlChars.NewLine
+                sSQL = sSQL & clsAssetDepreciation.GetSQL_UpdateDepreciationDistributedFlag(lAssetDeprID, DBConnector.YesNoType.No, typConnection) & ControlChars.NewLine & ControlChars.NewLine
             Next
             ' All resets run in one call, so they succeed or fail together.
             bolRetValue = typConnection.dbcConnector.ExecTransaction(sSQL)
@@ -245,13 +245,13 @@ Public Class clsDistributions_Depreciation
                 Exit Try
             End If
 
-            lJournalType = CLng(typConnection.prmParameters.GetParamID("JOURNAL_TYPE", SearchParam_Types.ParamName, CStr(18), SearchParam_SortByTypes.SortBy_Description))
+            lJournalType = CLng(typConnection.prmParameters.GetParamID("JOURNAL_TYPE", SearchParam_Types.NumField1, CStr(18), SearchParam_SortByTypes.ID))
             If lJournalType < 1 Then Exit Try
-            lProcessStatusID = CLng(typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", SearchParam_Types.ParamName, CStr(1), SearchParam_SortByTypes.SortBy_Description))
+            lProcessStatusID = CLng(typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", SearchParam_Types.NumField1, CStr(1), SearchParam_SortByTypes.ID))
             If lProcessStatusID < 1 Then Exit Try
 
             With typJournalHeader
-                .Active = YesNoType.Y_YES
+                .Active = DBConnector.YesNoType.Yes
                 .CreatedByID = typConnection.chlHandler.UserID
                 .CreatedDate = Now
                 .ApprovedByID = typConnection.chlHandler.UserID

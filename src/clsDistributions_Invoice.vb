@@ -250,7 +250,7 @@ Public Class clsDistributions_Invoice
             Dim datPeriodEndDate As Date = Nothing
             Dim typGL_Year As cls_FMS_GL_Calendar
             ' Only invoices in this status are distributed.
-            Dim lPreviewStatusID As Long = clsParamVar.GetID(typConnection, "INVOICE_STATUS", 1, ManageParameters.ReturnTypes.ClassID, False)
+            Dim lPreviewStatusID As Long = clsParamVar.GetID(typConnection, "INVOICE_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
 
             'Initialise any shared variables
             InitialiseVariables(typConnection)
@@ -539,7 +539,7 @@ Public Class clsDistributions_Invoice
             Else
                 ' The customer-group rule applies only when the default matches the SortBy value
                 ' of Yes. When the group has no account, the default account is used.
-                If Val(_typDebtorDefaults.GetValue("TRADEDEBTOR_BY_CUSTGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.SortBy) Then
+                If Val(_typDebtorDefaults.GetValue("TRADEDEBTOR_BY_CUSTGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                     Dim lCustGroupID As Long = clsDebtor.GetDebtor(lDebtorID, typConnection, True, False).CustomGroupID
                     gcsiClient.GeneralLedger.SetTradeDebtors_ByCustGroup(lCustGroupID, lGLAccountID_Debtors, 0)
                     If lGLAccountID_Debtors <= 0 Then

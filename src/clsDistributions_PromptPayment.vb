@@ -52,10 +52,10 @@ Public Class clsDistributions_PromptPayment
             End If
 
             ' Error in Journal creation if PromptPayDocTypeId is not set to transaction Document type (16)
-            If _lPromptPayDocTypeID = 0 Then _lPromptPayDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.Values_in_Transactions, 16, ManageParameters.SearchParam_SortByTypes.SortByCode)
+            If _lPromptPayDocTypeID = 0 Then _lPromptPayDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, 16, ManageParameters.SearchParam_SortByTypes.Code)
 
             'get record lock type, to check for records locked by other users
-            lRecLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Values_in_Transactions, 109, ManageParameters.SearchParam_SortByTypes.SortByCode)
+            lRecLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, 109, ManageParameters.SearchParam_SortByTypes.Code)
 
             lHeaderID = 0
 
@@ -104,7 +104,7 @@ Public Class clsDistributions_PromptPayment
 
                         ' A non-Zero result means another user holds the lock. The payment is
                         ' skipped and listed in the message shown after the run.
-                        If clsRecordLock.CheckLock(recordLock, blnAdd, typConnection, sAuthName) <> DBConnector.TrueFalseErrorType.Zero Then
+                        If clsRecordLock.CheckLock(recordLock, blnAdd, typConnection, sAuthName) <> DBConnector.TrueFalseErrorType.False Then
                             'record is locked, do not allow payment
                             lblPayNos &= vbTab & typPayment.PaymentNo & " locked by " & sAuthName & vbNewLine
                             bKeepGoing = False
@@ -259,7 +259,7 @@ Public Class clsDistributions_PromptPayment
 
 					' Only credit card payments get a creditor invoice. Other payment methods pass
 					' straight through.
-					If Val(dtvPayments(iCount)("PaymentMethodID").ToString) = clsPayment.get_PaymentTypeVar(typConnection).lPaymentTypeID_CreditCard Then
+					If Val(dtvPayments(iCount)("PaymentMethodID").ToString) = clsPayment.PaymentTypeVar(typConnection).lPaymentTypeID_CreditCard Then
 						'=This Is credit card payment per Prepaid Cards or Credit Cards
 						didTrans = CreateCreditCardInvoice(typPayment, typConnection)
 					Else
@@ -376,7 +376,7 @@ Public Class clsDistributions_PromptPayment
 			' The creditor group defaults override the trade creditor account only when both the
 			' location and the account come back greater than zero. Otherwise the parameter
 			' defaults stay.
-			If Val(typDefaultVal.GetValue("TRADECREDITOR_BY_CREDGROUP")) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes) Then
+			If Val(typDefaultVal.GetValue("TRADECREDITOR_BY_CREDGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes) Then
 				'Get Credtiors Group ID
 				Dim lCredGroupID As Long
 				lCredGroupID = clsCreditor.GetCreditor(typBankAcc.CreditorID, typConnection, True).CreditorGroupID
@@ -394,7 +394,7 @@ Public Class clsDistributions_PromptPayment
 
 			With typInvoice
 				Dim typDefault As New clsDefaultValueVar(typConnection, "CREDITOR_INVOICE")
-				Dim iAutoTranRef As Integer = Val(typDefault.GetValue("AUTO_CREDITORINVOICENO"))
+				Dim iAutoTranRef As Integer = Val(typDefault.GetValue("AUTO_CREDITORINVOICENO", clsDefaultValueVar.EnumReturnValue.DefaultValue))
 				' With auto numbering on, the payment number goes into InvoiceRef and InvoiceNo is
 				' left unset. Otherwise the payment number becomes the invoice number.
 				._AutoInvoiceNo = iAutoTranRef = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes)
@@ -511,12 +511,12 @@ Public Class clsDistributions_PromptPayment
 				Return typHeader
 			End If
 
-            typConnection.prmParameters.SearchParamID("JOURNAL_TYPE", ManageParameters.SearchParam_Types.Values_in_Transactions, typJournalType, 17)
+            typConnection.prmParameters.SearchParamID("JOURNAL_TYPE", ManageParameters.SearchParam_Types.NumField1, typJournalType, 17)
 
             If typJournalType.ID < 1 Then Return typHeader
 
             ' Zero means not yet looked up. After the first successful call the value is reused.
-            If _lJournalEnteredID = 0 Then _lJournalEnteredID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.Values_in_Transactions, 1, ManageParameters.SearchParam_SortByTypes.SortByCode)
+            If _lJournalEnteredID = 0 Then _lJournalEnteredID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.NumField1, 1, ManageParameters.SearchParam_SortByTypes.Code)
 			If _lJournalEnteredID < 1 Then Return typHeader
 
 			'Create More Information
@@ -692,7 +692,7 @@ Public Class clsDistributions_PromptPayment
             dstDocumentRefs = typConnection.dbcConnector.GetDataSet(sSQL)
             ' Only a query error stops the method. An empty result falls through to the update
             ' step.
-            If typConnection.dbcConnector.DatasetIsEmpty(dstDocumentRefs) = DBConnector.DatasetReturn.Error_Returned Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dstDocumentRefs) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return False
             End If

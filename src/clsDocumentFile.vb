@@ -22,14 +22,14 @@ Public Class clsDocumentFile
             ' the last one reaches the mapping below.
             Dim lngDataSetCheck As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dsDocumentFile)
 
-            If lngDataSetCheck = TrueFalseErrorType.Error_Has_Occurred Then
+            If lngDataSetCheck = TrueFalseErrorType.Error Then
 
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                     typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Return Nothing
 
-            ElseIf lngDataSetCheck = TrueFalseErrorType.Condition_True Then
+            ElseIf lngDataSetCheck = TrueFalseErrorType.True Then
 
                 Return Nothing
 
@@ -571,11 +571,11 @@ Public Class clsDocumentFile
             dsFileRecord = typConnection.dbcConnector.GetDataSet(szSQL)
 
             RecCheck = typConnection.dbcConnector.DatasetIsEmpty(dsFileRecord)
-            If RecCheck = TrueFalseErrorType.Error_Has_Occurred Then
+            If RecCheck = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name,
                    typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Return 0
-            ElseIf RecCheck = TrueFalseErrorType.Condition_True Then
+            ElseIf RecCheck = TrueFalseErrorType.True Then
                 Return 0
             End If
 

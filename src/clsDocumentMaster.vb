@@ -38,7 +38,7 @@ Public Class clsDocumentMaster
                         typDocumentMaster.DocumentName = .Item("DocumentName").ToString
                         typDocumentMaster.ReferenceID = .Item("ReferenceID")
                     End With
-                Case DBConnector.TrueFalseErrorType.Error_Occured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -287,7 +287,7 @@ Public Class clsDocumentMaster
             Dim dstTemp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Dim vResult As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dstTemp)
-            If vResult = DBConnector.TrueFalseErrorType.Error_Occured Then
+            If vResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return Nothing
             End If

@@ -52,36 +52,36 @@ Public Class clsDocumentReferenceType
       LoadData(typConnection)
       ' Val turns the returned ID text into a number, so "123" becomes 123 and the empty string
       ' from a failed lookup becomes 0.
-      lDebtorInvoice = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lDebtorCreditNote = Val(GetDocumentRefType(eDocumentReferenceType.Credit, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lDebtorCashReceipt = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lUnAllocatedCash = Val(GetDocumentRefType(eDocumentReferenceType.UnAllocatedCash, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lUnAllocatedDiscount = Val(GetDocumentRefType(eDocumentReferenceType.UnAllocatedDiscount, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lDebtorUnAllocatedAdjustment = Val(GetDocumentRefType(eDocumentReferenceType.DebtorUnallocatedAdjustment, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lDebtorJournal = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_Journal, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lDebtorInitialBalance = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_InitialLoading, ManageParameters.ReturnTypes.ParameterID, typConnection))
+      lDebtorInvoice = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.ID, typConnection))
+      lDebtorCreditNote = Val(GetDocumentRefType(eDocumentReferenceType.Credit, ManageParameters.ReturnTypes.ID, typConnection))
+      lDebtorCashReceipt = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.ID, typConnection))
+      lUnAllocatedCash = Val(GetDocumentRefType(eDocumentReferenceType.UnAllocatedCash, ManageParameters.ReturnTypes.ID, typConnection))
+      lUnAllocatedDiscount = Val(GetDocumentRefType(eDocumentReferenceType.UnAllocatedDiscount, ManageParameters.ReturnTypes.ID, typConnection))
+      lDebtorUnAllocatedAdjustment = Val(GetDocumentRefType(eDocumentReferenceType.DebtorUnallocatedAdjustment, ManageParameters.ReturnTypes.ID, typConnection))
+      lDebtorJournal = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_Journal, ManageParameters.ReturnTypes.ID, typConnection))
+      lDebtorInitialBalance = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_InitialLoading, ManageParameters.ReturnTypes.ID, typConnection))
 
-      lCreditorInvoice = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lCreditorAdjustmentNote = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_AdjustmentNote, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lCreditorJournal = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_Journal, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lCreditorPayment = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_Payment, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lUnAllocatedPayment = Val(GetDocumentRefType(eDocumentReferenceType.UnAllocated_Payment, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lCreditorUnAllocatedAdjustment = Val(GetDocumentRefType(eDocumentReferenceType.CreditorUnallocatedAdjustment, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lCreditorInitialBalance = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_InitialLoading, ManageParameters.ReturnTypes.ParameterID, typConnection))
+      lCreditorInvoice = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.ID, typConnection))
+      lCreditorAdjustmentNote = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_AdjustmentNote, ManageParameters.ReturnTypes.ID, typConnection))
+      lCreditorJournal = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_Journal, ManageParameters.ReturnTypes.ID, typConnection))
+      lCreditorPayment = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_Payment, ManageParameters.ReturnTypes.ID, typConnection))
+      lUnAllocatedPayment = Val(GetDocumentRefType(eDocumentReferenceType.UnAllocated_Payment, ManageParameters.ReturnTypes.ID, typConnection))
+      lCreditorUnAllocatedAdjustment = Val(GetDocumentRefType(eDocumentReferenceType.CreditorUnallocatedAdjustment, ManageParameters.ReturnTypes.ID, typConnection))
+      lCreditorInitialBalance = Val(GetDocumentRefType(eDocumentReferenceType.Creditor_InitialLoading, ManageParameters.ReturnTypes.ID, typConnection))
 
-      lReconciliationExtra = Val(GetDocumentRefType(eDocumentReferenceType.ReconciliationExtra, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lPromptPayment = Val(GetDocumentRefType(eDocumentReferenceType.PromptPayment, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lAssetDepreciation = Val(GetDocumentRefType(eDocumentReferenceType.AssetDepreciation, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lJournalID = Val(GetDocumentRefType(eDocumentReferenceType.Journal, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lSalesOrder = Val(GetDocumentRefType(eDocumentReferenceType.SalesOrder, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lSalesOrderTransfer = Val(GetDocumentRefType(eDocumentReferenceType.SalesOrderTransfer, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lPurchaseOrderReceipt = Val(GetDocumentRefType(eDocumentReferenceType.PurchaseOrderReceived, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lPurchaseOrderTransfer = Val(GetDocumentRefType(eDocumentReferenceType.PurchaseOrderTransfer, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lPurchaseOrderInvoiced = Val(GetDocumentRefType(eDocumentReferenceType.PurchaseOrderInvoiced, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lStockAdjustment = Val(GetDocumentRefType(eDocumentReferenceType.StockAdjustment, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lStocktake = Val(GetDocumentRefType(eDocumentReferenceType.Stocktake, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lStockMovement = Val(GetDocumentRefType(eDocumentReferenceType.StockMovement, ManageParameters.ReturnTypes.ParameterID, typConnection))
-      lStockRevaluation = Val(GetDocumentRefType(eDocumentReferenceType.StockRevaluation, ManageParameters.ReturnTypes.ParameterID, typConnection))
+      lReconciliationExtra = Val(GetDocumentRefType(eDocumentReferenceType.ReconciliationExtra, ManageParameters.ReturnTypes.ID, typConnection))
+      lPromptPayment = Val(GetDocumentRefType(eDocumentReferenceType.PromptPayment, ManageParameters.ReturnTypes.ID, typConnection))
+      lAssetDepreciation = Val(GetDocumentRefType(eDocumentReferenceType.AssetDepreciation, ManageParameters.ReturnTypes.ID, typConnection))
+      lJournalID = Val(GetDocumentRefType(eDocumentReferenceType.Journal, ManageParameters.ReturnTypes.ID, typConnection))
+      lSalesOrder = Val(GetDocumentRefType(eDocumentReferenceType.SalesOrder, ManageParameters.ReturnTypes.ID, typConnection))
+      lSalesOrderTransfer = Val(GetDocumentRefType(eDocumentReferenceType.SalesOrderTransfer, ManageParameters.ReturnTypes.ID, typConnection))
+      lPurchaseOrderReceipt = Val(GetDocumentRefType(eDocumentReferenceType.PurchaseOrderReceived, ManageParameters.ReturnTypes.ID, typConnection))
+      lPurchaseOrderTransfer = Val(GetDocumentRefType(eDocumentReferenceType.PurchaseOrderTransfer, ManageParameters.ReturnTypes.ID, typConnection))
+      lPurchaseOrderInvoiced = Val(GetDocumentRefType(eDocumentReferenceType.PurchaseOrderInvoiced, ManageParameters.ReturnTypes.ID, typConnection))
+      lStockAdjustment = Val(GetDocumentRefType(eDocumentReferenceType.StockAdjustment, ManageParameters.ReturnTypes.ID, typConnection))
+      lStocktake = Val(GetDocumentRefType(eDocumentReferenceType.Stocktake, ManageParameters.ReturnTypes.ID, typConnection))
+      lStockMovement = Val(GetDocumentRefType(eDocumentReferenceType.StockMovement, ManageParameters.ReturnTypes.ID, typConnection))
+      lStockRevaluation = Val(GetDocumentRefType(eDocumentReferenceType.StockRevaluation, ManageParameters.ReturnTypes.ID, typConnection))
     Catch ex As Exception
       ' Fields assigned before the failure keep their values, and the remaining fields stay 0.
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -116,11 +116,11 @@ Public Class clsDocumentReferenceType
         If .Count = 1 Then
           ' A return type not listed here leaves the result as "".
           Select Case eReturnField
-            Case ManageParameters.ReturnTypes.ParameterDescription
+            Case ManageParameters.ReturnTypes.Description
               ' A null column gives "" through ToString.
               strReturnField = .Item(0)("Description").ToString
 
-            Case ManageParameters.ReturnTypes.ParameterID
+            Case ManageParameters.ReturnTypes.ID
               strReturnField = .Item(0)("ID").ToString
 
             Case ManageParameters.ReturnTypes.Numfield1

@@ -133,7 +133,7 @@ Public Class clsDocumentStorage
             Dim sDocument_Path As String = ""
             Dim sFullTempPath As String = ""
 
-            Dim pssSettings As PrintPreview.Print_Preview.PrintPreview = New PrintPreview.Print_Preview.PrintPreview(False)
+            Dim pssSettings As Print_Preview.PrintPreview = New Print_Preview.PrintPreview(False)
 
             If IsNothing(pstPrinterSetting) Then
                 pstPrinterSetting = New Drawing.Printing.PrinterSettings

@@ -343,7 +343,7 @@ Public Class clsDocumentTemplate
                 Dim typGLPeriod As New cls_FMS_GL_Calendar
                 clsGL_CalendarFunction.GetGLPeriodID(Now, typGLPeriod, False, typConnection, eGLPeriodStatusField.PeriodStatus)
 
-                sFieldsGetFrom = clsParamVar.GetValue(typConnection, "TEMPLATE_GROUP", ManageParameters.ReturnTypes.Param_Value, EnumTemplateGroup.Debtor, ManageParameters.ReturnTypes.ID, False, False)
+                sFieldsGetFrom = clsParamVar.GetValue(typConnection, "TEMPLATE_GROUP", ManageParameters.ReturnTypes.NumField1, EnumTemplateGroup.Debtor, ManageParameters.ReturnTypes.ID, False, False)
 
                 dtvDebtor = GetDebtor(lReferenceID, typGLPeriod.GLPeriod, sFieldsGetFrom, _
                                         InitialiseDebtorFieldMatch(typConnection), _
@@ -567,7 +567,7 @@ Public Class clsDocumentTemplate
             sbSQL.Replace("%120Days%", clsDebtorTransaction.GetAdjustedPeriod(sPeriod, eDebtorAcctTxnAgeing.OneTwentyPlusDays, typConnection))
 
             sbSQL.Replace("%DebtorID%", CStr(lDebtorID))
-            sbSQL.Replace("%FaxTypeID%", CStr(Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", ManageParameters.SearchParam_Types.Param_ID_Value, 1, ManageParameters.SearchParam_SortByTypes.Param_Sequence))))
+            sbSQL.Replace("%FaxTypeID%", CStr(Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", ManageParameters.SearchParam_Types.NumField1, 1, ManageParameters.SearchParam_SortByTypes.ID))))
 
             sDefaultFaxNo = GetDefaultFaxNo(lDebtorID, typConnection)
             ' The fax, telephone and author-name values have single quotes doubled because the
@@ -703,7 +703,7 @@ Public Class clsDocumentTemplate
             ' the next call. GetDebtor does not use this cache and looks the value up on every
             ' call.
             If _lFaxTypeID = 0 Then
-                _lFaxTypeID = CLng(Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", ManageParameters.SearchParam_Types.Param_ID_Value, 1, ManageParameters.SearchParam_SortByTypes.Param_Sequence)))
+                _lFaxTypeID = CLng(Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", ManageParameters.SearchParam_Types.NumField1, 1, ManageParameters.SearchParam_SortByTypes.ID)))
             End If
 
             ' The stored statement is found by the grid config name passed in. The same ageing and

@@ -38,7 +38,7 @@ Public Class clsDocument_Support_Note
 						typDocument_Support_Note.DocumentName = .Item("DocumentName").ToString
 					End With
 
-				Case -1
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
 			End Select
@@ -276,7 +276,7 @@ Public Class clsDocument_Support_Note
       dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
       ' Only -1 counts as an error, so a query with no rows still returns the dataset.
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case -1
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
           Return Nothing
       End Select
@@ -356,7 +356,7 @@ Public Class clsDocument_Support_Note
         .Filename = sNewFileName
       End With
 
-      bToReturn = typConnection.chlHandler.ServerInterface.SaveFile(typFile)
+      bToReturn = CType(typConnection.chlHandler.ServerInterface, iPublicInterface).SaveFile(typFile)
 
     Catch ex As Exception
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -371,7 +371,7 @@ Public Class clsDocument_Support_Note
                                              ByVal sServerFullPath As String, _
                                              ByVal typConnection As clsConnectionVars) As Boolean
     Try
-      Return typConnection.chlHandler.ServerInterface.DeleteFile(sFileName & sServerFullPath)
+      Return CType(typConnection.chlHandler.ServerInterface, iPublicInterface).DeleteFile(sFileName & sServerFullPath)
     Catch ex As Exception
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
       Return False
@@ -406,7 +406,7 @@ Public Class clsDocument_Support_Note
     Dim mss As New System.IO.MemoryStream
     Try
       sPathName = typConnection.prmParameters.GetParamClass("SUPPORT_LOCATION", ManageParameters.SearchParam_SortByTypes.Code, "DocumentSupportNotePathway").TextField1 & sPathName
-      Dim typFileStructure As cls_FileStructure = typConnection.chlHandler.ServerInterface.GetFile(sPathName)
+      Dim typFileStructure As cls_FileStructure = CType(typConnection.chlHandler.ServerInterface, iPublicInterface).GetFile(sPathName)
       mss = New System.IO.MemoryStream(typFileStructure.FileContent)
     Catch ex As Exception
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -433,7 +433,7 @@ Public Class clsDocument_Support_Note
       Dim fs As New System.IO.FileStream(sFileName, FileMode.Create)
       Dim binW As New System.IO.BinaryWriter(fs)
       sPath = typConnection.prmParameters.GetParamClass("SUPPORT_LOCATION", ManageParameters.SearchParam_SortByTypes.Code, sServerFullPath).TextField1 & sPath
-      Dim typFileStructure As cls_FileStructure = typConnection.chlHandler.ServerInterface.GetFile(sPath)
+      Dim typFileStructure As cls_FileStructure = CType(typConnection.chlHandler.ServerInterface, iPublicInterface).GetFile(sPath)
       If typFileStructure.Filename.Length > 0 Then binW.Write(typFileStructure.FileContent)
 
       binW.Close()

@@ -26,8 +26,8 @@ Public Class clsDocumentation
             Dim eResult As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             ' DatasetIsEmpty has three outcomes: ErrorResult reports the connector's exception,
             ' TrueResult (empty) returns the blank object, and FalseResult reads the row.
-            If eResult <> TrueFalseErrorType.ErrorResult Then
-                If eResult = TrueFalseErrorType.FalseResult Then
+            If eResult <> TrueFalseErrorType.Error Then
+                If eResult = TrueFalseErrorType.False Then
 
                     With dtsDataset.Tables(0).Rows(lRow)
                         ' Only the two date columns tolerate nulls. A DBNull in any other
@@ -268,7 +268,7 @@ Public Class clsDocumentation
         LoadRTF = New MemoryStream
         Try
             ' format the path with the preferences
-            sPath = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.eByCode, "DOCUMENTATION_LOCATION").TextField1 & sPath
+            sPath = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.Code, "DOCUMENTATION_LOCATION").TextField1 & sPath
 
             ' get the file from the server
             Dim typFile As SystemPublicInterface.cls_FileStructure
@@ -296,7 +296,7 @@ Public Class clsDocumentation
             recRichEdit.SaveDocument(ioStream, DevExpress.XtraRichEdit.DocumentFormat.Rtf)
 
             ' load the structure to push to the server
-            fileStructure.DirectoryFullPath = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.eByCode, sServerFullPath).TextField1
+            fileStructure.DirectoryFullPath = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.Code, sServerFullPath).TextField1
             ' ToArray copies the whole buffer regardless of Position, so the stream does not need
             ' rewinding after SaveDocument.
             fileStructure.FileContent = ioStream.ToArray()
@@ -351,7 +351,7 @@ Public Class clsEmailTemplate : Implements IDisposable
         GetTemplate = New cls_EmailTemplate
         Try
             Dim typParam As ManageParameters.cls_Param
-            typParam = typConnection.prmParameters.GetParamClass("EMAIL_TEMPLATE", ManageParameters.SearchParam_SortByTypes.eByID, Val(clsEmailAndExportTypeVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.eByText)))
+            typParam = typConnection.prmParameters.GetParamClass("EMAIL_TEMPLATE", ManageParameters.SearchParam_SortByTypes.ID, Val(clsEmailAndExportTypeVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.ID)))
             If typParam.ID < 1 Then Exit Function
 
             With GetTemplate
@@ -413,7 +413,7 @@ Public Class clsEmailTemplate : Implements IDisposable
 
                 ' Val gives 0 for a missing or non-numeric setting, which is caught by the check
                 ' below.
-                lTemplateForID = Val(clsEmailAndExportTypeVar.GetValue(eTemplateType, typConnection, ManageParameters.ReturnTypes.eByText))
+                lTemplateForID = Val(clsEmailAndExportTypeVar.GetValue(eTemplateType, typConnection, ManageParameters.ReturnTypes.ID))
                 If lTemplateForID < 1 Then
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, "EnumEmailAndExportType [" & eTemplateType.ToString & "] cannot be found.", MsgBoxStyle.Critical)
                     Exit Function

@@ -18,7 +18,7 @@ Public Class clsDowntime
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
                 ' Only the FALSE_VALUE result fills the record. Any other result leaves it blank.
-                Case DBConnector.TrueFalseErrorType.FALSE_VALUE
+                Case DBConnector.TrueFalseErrorType.False
 
                     'Set to first row in first table in dataset.
                     Dim drwData As DataRow = dtsDataset.Tables(0).Rows(lRow)
@@ -45,7 +45,7 @@ Public Class clsDowntime
                     typFML_Downtime.FML_QAAnswerID = Val(drwData("FML_QAAnswerID").ToString)
 
 
-                Case DBConnector.TrueFalseErrorType.ERROR_VALUE
+                Case DBConnector.TrueFalseErrorType.Error
 
                     ' A failed emptiness check is reported, and the blank record is still
                     ' returned.

@@ -77,18 +77,18 @@ Public Class clsDriver
                 ' Both the error and empty cases return a fresh object, so callers cannot tell
                 ' "not found" from "failed" by the result alone. An error has already been shown
                 ' to the user.
-                Case DBConnector.TrueFalseErrorType.Errors
+                Case DBConnector.TrueFalseErrorType.Error
                     ' Error has occurred so exit
                     typTMS_Driver = New cls_TMS_Driver
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Exit Select
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     ' Empty dataset
                     typTMS_Driver = New cls_TMS_Driver
                     Exit Select
 
-                Case DBConnector.TrueFalseErrorType.OK
+                Case DBConnector.TrueFalseErrorType.False
                     ' Populate the dataset
                     typTMS_Driver = Populate_TMS_Driver(dstDataset, typConnection)
 
@@ -128,16 +128,16 @@ Public Class clsDriver
             ' read.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 
-                Case DBConnector.TrueFalseErrorType.Errors
+                Case DBConnector.TrueFalseErrorType.Error
 
                     ' Error has occurred.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
 
                     ' Empty dataset.
 
-                Case DBConnector.TrueFalseErrorType.OK
+                Case DBConnector.TrueFalseErrorType.False
                     '
                     ' Dataset has been loaded, check to see that we have a value for
                     ' the driver based on the passed category.
@@ -411,7 +411,7 @@ Public Class clsDriver
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 
-                Case DBConnector.TrueFalseErrorType.Errors
+                Case DBConnector.TrueFalseErrorType.Error
 
                     ' Errors.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
@@ -420,11 +420,11 @@ Public Class clsDriver
                     ' return and gives False.
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.OK
+                Case DBConnector.TrueFalseErrorType.False
                     ' Found another driver with this ID so return true
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     ' Empty dataset so return false
                     Return False
 
@@ -468,7 +468,7 @@ Public Class clsDriver
             '
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 
-                Case DBConnector.TrueFalseErrorType.Errors
+                Case DBConnector.TrueFalseErrorType.Error
                     '
                     ' Error has occurred so exit
                     '
@@ -477,13 +477,13 @@ Public Class clsDriver
                     ' caught below returns False.
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     '
                     ' Empty dataset.
                     '
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.OK
+                Case DBConnector.TrueFalseErrorType.False
                     '
                     ' Dataset has been loaded. Return whether flag field is ticked.
                     '
@@ -520,12 +520,12 @@ Public Class clsDriver
             ' An empty dataset matches no Case and returns a new, unpopulated driver.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 
-                Case DBConnector.TrueFalseErrorType.Errors
+                Case DBConnector.TrueFalseErrorType.Error
                     ' error so show message and exit
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Exit Select
 
-                Case DBConnector.TrueFalseErrorType.OK
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' Populate and return the values
                     drRecord = dstDataset.Tables(0).Rows(lRow)
@@ -1063,7 +1063,7 @@ Public Class clsDriver
 
             ' For code and description searches, TOP 2 is enough to tell a unique match from an
             ' ambiguous one without reading every match.
-            If eSearch <> AdvancedTextBox.eSearchField.eID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " SELECT TOP 2 * FROM ("
             End If
 
@@ -1078,7 +1078,7 @@ Public Class clsDriver
 
             ' A search by ID skips the wrapper and the Active filter, so an inactive driver can
             ' still be shown by ID.
-            If eSearch = AdvancedTextBox.eSearchField.eID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE [TMS_Driver].[ID] = " & lID
             Else
                 ' Active is filtered inside the derived table. The outer WHERE then compares
@@ -1090,9 +1090,9 @@ Public Class clsDriver
                 sSQL = sSQL & " WHERE "
 
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.eCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL &= " EmployeeNo = " & typConnection.dbcConnector.Str2SQL(sCode)
-                    Case AdvancedTextBox.eSearchField.eDescription
+                    Case AdvancedTextBox.eSearchField.Description
                         sSQL &= " Name = " & typConnection.dbcConnector.Str2SQL(sDescription)
                 End Select
 
@@ -1101,14 +1101,14 @@ Public Class clsDriver
             dstDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case DBConnector.TrueFalseErrorType.Errors
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.OK
+                Case DBConnector.TrueFalseErrorType.False
                     ' Two rows means the code or name is shared by more than one active driver, so
                     ' no single driver is chosen.
                     If dstDataset.Tables(0).Rows.Count > 1 Then

@@ -250,7 +250,7 @@ Public Class clsDriverPaymt
             ' The cancelled status ID comes from the parameters at run time. Val gives 0 if the
             ' value is not numeric.
             lStatusID = Val(clsSubcontractorPaymentStatusVar.GetValue(eSubcontractorPaymentStatus.Cancelled, _
-                                                    ManageParameters.ReturnTypes.intValue, typConnection))
+                                                    ManageParameters.ReturnTypes.ID, typConnection))
 
             GetSQL_CancelDriverPaymtByID = ""
             ' Cancelling only sets the header status. The detail lines are left in place.

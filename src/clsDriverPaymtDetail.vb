@@ -11,10 +11,10 @@ Public Class clsDriverPaymtDetail
 			' An empty dataset or an ERROR_VALUE result returns a new object with default fields,
 			' ID left at 0.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.TRUE_VALUE
+				Case DBConnector.TrueFalseErrorType.True
 					'do nothing, dataset is empty
 
-				Case DBConnector.TrueFalseErrorType.FALSE_VALUE
+				Case DBConnector.TrueFalseErrorType.False
 					' A row index past the end, or DBNull in any column except WorkingDate,
 					' LineNotes and LineTotalCost, throws here or below; the catch reports it and
 					' the object is returned partly filled.
@@ -32,16 +32,16 @@ Public Class clsDriverPaymtDetail
 					typDriverPaymtDetail.LineNotes = dtrDatarow.Item("LineNotes").ToString
 					typDriverPaymtDetail.LineTotalCost = dtrDatarow.Item("LineTotalCost").ToString
 					If CBool(dtrDatarow.Item("Override")) Then
-						typDriverPaymtDetail.Override = DBConnector.YesNoType.YES_VALUE
+						typDriverPaymtDetail.Override = DBConnector.YesNoType.Yes
 					Else
-						typDriverPaymtDetail.Override = DBConnector.YesNoType.NO_VALUE
+						typDriverPaymtDetail.Override = DBConnector.YesNoType.No
 					End If
 
 
 					dtrDatarow = Nothing
 
 
-				Case DBConnector.TrueFalseErrorType.ERROR_VALUE
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
 			End Select

@@ -38,7 +38,7 @@ Public Class clsDriverPaymtHeader
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 ' Only row lRow of the first table is read. With the default of 0, any further
                 ' rows a broad condition returns are ignored.
-                Case DBConnector.TrueFalseErrorType.Zero
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         ' Columns are read by name, so the column order in the SELECT does not
                         ' matter. Only the three date columns are checked for DBNull. A null in
@@ -75,7 +75,7 @@ Public Class clsDriverPaymtHeader
                     End With
                 ' A failure reported by the connector goes to the error handler, and the object is
                 ' still returned with default values.
-                Case DBConnector.TrueFalseErrorType.MinusOne
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name,
                       typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -185,7 +185,7 @@ Public Class clsDriverPaymtHeader
             ' The payment number is produced inside the same SQL batch, in brackets as a scalar
             ' subquery, and held in @PaymentNo so the INSERT below can use it. Assigning to a
             ' VARCHAR(50) variable cuts any longer value to 50 characters.
-            GetSQL_Insert_DriverPaymtHeader &= " SET " & sPaymentNo & " = " & "(" & GenerateNumber(typConnection, "DRIVER_PAYMT", "", "", False, "", 0, False) & " ) "
+            GetSQL_Insert_DriverPaymtHeader &= " SET " & sPaymentNo & " = " & "(" & clsCommonFunctions.GenerateNumber(typConnection, "DRIVER_PAYMT", "", "", False, "", 0, False) & " ) "
 
             With typDriverPaymtHeader
                 ' ID is not in the column list, so the insert never sets it. CreatedDate and
@@ -497,7 +497,7 @@ Public Class clsDriverPaymtHeader
             sSQL = " UPDATE [TMS_DriverPaymtHeader] "
             ' The enum value is concatenated as its underlying number, in the same way the insert
             ' and update store Printed.
-            sSQL &= " SET [Printed] = " & DBCommands.YesNoType.YesValue
+            sSQL &= " SET [Printed] = " & YesNoType.Yes
             sSQL &= " WHERE [ID] = " & lPaymentID
 
             UpdatePrintedFlag = typConnection.dbcConnector.ExecSQL(sSQL)
@@ -527,7 +527,7 @@ Public Class clsDriverPaymtHeader
             Dim sSQL As String = ""
 
             sSQL = " UPDATE [TMS_DriverPaymtHeader] "
-            sSQL &= " SET [Printed] = " & DBCommands.YesNoType.YesValue
+            sSQL &= " SET [Printed] = " & YesNoType.Yes
             sSQL &= " WHERE [ID] IN ( "
 
             For i As Integer = 0 To lstPaymentIDs.Count - 1

@@ -169,12 +169,12 @@ Public Class clsDriver_ML
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(mySQL)
             ' DatasetIsEmpty returns FALSE when rows were found, so FALSE means the record exists.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ERRORFOUND
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.TRUE
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception

@@ -188,7 +188,7 @@ Public Class clsEmail
                 ' The remaining DatasetIsEmpty results fall through without a message and leave
                 ' the object blank.
                 Select Case .DatasetIsEmpty(dstDataset)
-                    Case TrueFalseErrorType.Is_False
+                    Case TrueFalseErrorType.False
                         With dstDataset.Tables(0).Rows(CInt(lRow))
                             typEmail.ID = CLng(.Item("ID"))
                             typEmail.EmailTypeID = CLng(.Item("EmailTypeID"))
@@ -200,7 +200,7 @@ Public Class clsEmail
                             typEmail.Description = .Item("Description").ToString
                         End With
 
-                    Case TrueFalseErrorType.Is_Nothing
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                 End Select
             End With
@@ -230,7 +230,7 @@ Public Class clsEmail
                 Dim dstData As DataSet = CType(.DataSource, DataSet)
                 With typConnection
                     Select Case .dbcConnector.DatasetIsEmpty(dstData)
-                        Case TrueFalseErrorType.Is_False
+                        Case TrueFalseErrorType.False
                             With dstData
                                 For i = 0 To .Tables(0).Rows.Count - 1
                                     With .Tables(0).Rows(i)
@@ -276,7 +276,7 @@ Public Class clsEmail
                 Dim dtsEmail As DataSet
                 dtsEmail = GetEmail(typConnection, eReferenceType, lReferenceID)
                 Select Case .DatasetIsEmpty(dtsEmail)
-                    Case TrueFalseErrorType.Is_False
+                    Case TrueFalseErrorType.False
                         With dtsEmail
                             For i = 0 To .Tables(0).Rows.Count - 1
                                 ReDim Preserve typEmail(i)
@@ -308,14 +308,14 @@ Public Class clsEmail
             dtsEmail = GetEmail_Dataset(eReferenceType, lReferenceID, typConnection, lEmailTypeID)
             With typConnection.chlHandler.DatabaseObject
                 Select Case .DatasetIsEmpty(dtsEmail)
-                    Case TrueFalseErrorType.Is_False
+                    Case TrueFalseErrorType.False
                         With dtsEmail
                             For i = 0 To .Tables(0).Rows.Count - 1
                                 ireceiverEmailList.Add(Populate_Email(typConnection, dtsEmail, i))
                             Next
                         End With
 
-                    Case TrueFalseErrorType.Is_Nothing
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                 End Select
             End With
@@ -548,14 +548,14 @@ Public Class clsEmail
 
             With typConnection.chlHandler.DatabaseObject
                 Select Case .DatasetIsEmpty(dtsEmail)
-                    Case TrueFalseErrorType.Is_False
+                    Case TrueFalseErrorType.False
                         With dtsEmail
                             For i = 0 To .Tables(0).Rows.Count - 1
                                 iEmailList.Add(Populate_Email(typConnection, dtsEmail, i))
                             Next
                         End With
 
-                    Case TrueFalseErrorType.Is_Nothing
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                 End Select
             End With
@@ -743,14 +743,14 @@ Public Class clsEmail
 
             With typConnection.chlHandler.DatabaseObject
                 Select Case .DatasetIsEmpty(dtsEmail)
-                    Case TrueFalseErrorType.Is_False
+                    Case TrueFalseErrorType.False
                         With dtsEmail
                             For i = 0 To .Tables(0).Rows.Count - 1
                                 iemailList.Add(Populate_Email(typConnection, dtsEmail, i))
                             Next
                         End With
 
-                    Case TrueFalseErrorType.Is_Nothing
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                 End Select
             End With
@@ -906,7 +906,7 @@ Public Class clsEmail
             sCode = _grdGrid.Item(_grdGrid.CurrentRowIndex, _iEmailTypeCodeColumnIndex).ToString
 
             If sCode.Trim <> "" Then
-                iRecordsFound = _typConnection.prmParameters.SearchParamID("EMAIL_TYPE", STYP_CODE, sCode, lID, Nothing)
+                iRecordsFound = _typConnection.prmParameters.SearchParamID("EMAIL_TYPE", SearchParam_Types.Code, sCode, lID, Nothing)
 
                 If iRecordsFound = RecordsFound.FOUND_RECORDS Then
                     Dim typParam As cls_Param

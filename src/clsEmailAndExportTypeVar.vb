@@ -8,7 +8,7 @@ Public Class clsEmailAndExportTypeVar
 
   Private disposedValue As Boolean = False        ' To detect redundant calls
 
-  Public Shared Function GetValue(ByVal eType As EnumEmailAndExportType, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.c_ID) As String
+  Public Shared Function GetValue(ByVal eType As EnumEmailAndExportType, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
     ' The type is matched against NumField1. Any field of the first matching row can be returned.
     Return clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", "NumField1 = " & CInt(eType), eField)
   End Function
@@ -16,7 +16,7 @@ Public Class clsEmailAndExportTypeVar
 
   Public Shared Function GetEnumValue(ByVal lTypeID As Long, ByVal typConnection As clsConnectionVars) As EnumEmailAndExportType
     ' Maps a stored record ID back to the enum by reading that row's NumField1.
-    Return CType(clsParamVar.GetEnum(typConnection, "EXPORT_MAILING_TYPE", lTypeID, ManageParameters.ReturnTypes.c_NumField1, False), EnumEmailAndExportType)
+    Return CType(clsParamVar.GetEnum(typConnection, "EXPORT_MAILING_TYPE", lTypeID, ManageParameters.ReturnTypes.NumField1, False), EnumEmailAndExportType)
   End Function
 
   ' IDisposable

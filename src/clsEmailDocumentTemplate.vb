@@ -6,7 +6,7 @@ Imports ManageParameters
 Imports System.IO
 Imports System.Text
 Imports System.Windows.Forms
-Imports clsConnectionVars = CentralHandlerLibrary.CentralHandler.clsConnectionVars
+Imports clsConnectionVars = DBStructure.clsConnectionVars
 Imports DevExpress.XtraRichEdit
 
 #End Region
@@ -56,13 +56,13 @@ Public Class clsEmailDocumentTemplate
         Try
 
             Dim trueFalseEmptyDataset As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If trueFalseEmptyDataset = TrueFalseErrorType.Error_ Then
+            If trueFalseEmptyDataset = TrueFalseErrorType.Error Then
                 With typConnection
                     .chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             .dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
                 End With
-            ElseIf trueFalseEmptyDataset = TrueFalseErrorType.True_ Then
+            ElseIf trueFalseEmptyDataset = TrueFalseErrorType.True Then
                 'Do nothing.
             Else
                 ' lRow defaults to the first row. An index past the last row throws, and the catch
@@ -150,7 +150,7 @@ Public Class clsEmailDocumentTemplate
     ''' <returns>True/False.</returns>
     ''' <remarks></remarks>
     Public Shared Function UpdateEmailTemplate(ByVal typEmailTemplate As cls_EmailDocumentTemplate, _
-                                   ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars) As Boolean
+                                   ByVal typConnection As clsConnectionVars) As Boolean
 
         ' Used to store result.
         Dim bResult As Boolean = False
@@ -239,7 +239,7 @@ Public Class clsEmailDocumentTemplate
     ''' order, 23 entries each, so a column must be added or removed in both at the same position.
     ''' </summary>
     Friend Shared Function GetSQL_Insert_EmailTemplate(ByVal typEmailTemplate As cls_EmailDocumentTemplate, _
-                                     ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars) As String
+                                     ByVal typConnection As clsConnectionVars) As String
 
         GetSQL_Insert_EmailTemplate = ""
 
@@ -329,7 +329,7 @@ Public Class clsEmailDocumentTemplate
     ''' the database or from a successful insert.
     ''' </summary>
     Friend Shared Function GetSQL_Update_EmailTemplate(ByVal typEmailTemplate As cls_EmailDocumentTemplate, _
-                                      ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars) As String
+                                      ByVal typConnection As clsConnectionVars) As String
 
         GetSQL_Update_EmailTemplate = ""
 
@@ -389,7 +389,7 @@ Public Class clsEmailDocumentTemplate
     ''' touched here.
     ''' </summary>
     Friend Shared Function GetSQL_Delete_EmailTemplate(ByVal typEmailTemplate As cls_EmailDocumentTemplate, _
-                                                       ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars) As String
+                                                       ByVal typConnection As clsConnectionVars) As String
 
         GetSQL_Delete_EmailTemplate = ""
 
@@ -421,7 +421,7 @@ Public Class clsEmailDocumentTemplate
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetEmailTemplate(ByVal eType As EnumEmailAndExportType, _
-                               ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars) As cls_EmailDocumentTemplate
+                               ByVal typConnection As clsConnectionVars) As cls_EmailDocumentTemplate
 
         ' Returns the blank template on every early exit and on error. On success, the found
         ' template carries its RTF and HTML bodies read from the file server with no mail merge
@@ -444,7 +444,7 @@ Public Class clsEmailDocumentTemplate
             Dim sRTFFilePath As String = clsDirectoryConfig.GetDirectoryPath(eDirectoryType.EmailTemplate, typConnection)
 
             ' Get default template for letter.
-            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(eType, typConnection, GetNumValue))
+            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(eType, typConnection, ReturnTypes.ID))
             ' Val of the configured numeric value. A missing or non-numeric value gives 0, and the
             ' blank template is returned.
             If lExportMailTypeID < 1 Then Exit Function
@@ -506,7 +506,7 @@ Public Class clsEmailDocumentTemplate
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetEmailTemplate_Debtor(ByVal lReferenceID As Long, ByVal eTemplateType As EnumEmailAndExportType, _
-                                                   ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars, Optional ByVal lUserID As Long = 0) As cls_EmailDocumentTemplate
+                                                   ByVal typConnection As clsConnectionVars, Optional ByVal lUserID As Long = 0) As cls_EmailDocumentTemplate
 
         ' Every Exit Function returns the blank template assigned here, not emailTemplate. A
         ' caller therefore gets an empty template whenever any later step stops, even after the
@@ -537,7 +537,7 @@ Public Class clsEmailDocumentTemplate
             Dim sRTFFilePath As String = clsDirectoryConfig.GetDirectoryPath(eDirectoryType.EmailTemplate, typConnection)
 
             ' Get default template for letter.
-            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(eTemplateType, typConnection, GetNumValue))
+            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(eTemplateType, typConnection, ReturnTypes.ID))
             If lExportMailTypeID < 1 Then Exit Function
 
             sCondition = " where Active = " & 1 & " and TemplateForID = " & lExportMailTypeID
@@ -564,7 +564,7 @@ Public Class clsEmailDocumentTemplate
             End If
 
             '#Fix Bug#00000520: Issue with email templates
-            If clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.Invoice, typConnection, GetTextValue).Trim = "" Then
+            If clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.Invoice, typConnection, ReturnTypes.Value).Trim = "" Then
                 ' This check reads the Invoice type's text value whatever eTemplateType is. When
                 ' that value is blank, the message names Invoice and the blank template is
                 ' returned.
@@ -592,7 +592,7 @@ Public Class clsEmailDocumentTemplate
             ' the later row wins.
             dtsEmailContentTemplate = typConnection.prmParameters.GetParamDataset("EMAIL_FIELD_MATCH_DEBTOR", True, False)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False Then
                 For dr = 0 To dtsEmailContentTemplate.Tables(0).Rows.Count - 1
                     With dtsEmailContentTemplate.Tables(0).Rows(dr)
                         hstExportFields.Item(.Item("Code").ToString.ToLower) = .Item("Description").ToString
@@ -602,7 +602,7 @@ Public Class clsEmailDocumentTemplate
 
             dtsEmailContentTemplate = typConnection.prmParameters.GetParamDataset("DOCUMENT_COMPANY_INFO_FIELD_MATCH", True, False)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False Then
                 For dr = 0 To dtsEmailContentTemplate.Tables(0).Rows.Count - 1
                     With dtsEmailContentTemplate.Tables(0).Rows(dr)
                         hstInfoCompanyFields.Item(.Item("Code").ToString.ToLower) = .Item("Description").ToString
@@ -680,7 +680,7 @@ Public Class clsEmailDocumentTemplate
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetEmailTemplate_Debtor_CreditNotes(ByVal lInvoiceID As Long, _
-                               ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars) As cls_EmailDocumentTemplate
+                               ByVal typConnection As clsConnectionVars) As cls_EmailDocumentTemplate
 
         ' Same flow as GetEmailTemplate_Debtor, but merge data comes from GetDebtor. It uses the
         ' EMAIL_FIELD_MATCH_DEBTOR_CREDITNOTES captions and the credit note type's text value as
@@ -712,7 +712,7 @@ Public Class clsEmailDocumentTemplate
             Dim sRTFFilePath As String = clsDirectoryConfig.GetDirectoryPath(eDirectoryType.EmailTemplate, typConnection)
 
             ' Get default template for letter.
-            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.CreditNotes, typConnection, GetNumValue))
+            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.CreditNotes, typConnection, ReturnTypes.ID))
             If lExportMailTypeID < 1 Then Exit Function
 
             sCondition = " where Active = " & 1 & " and TemplateForID = " & lExportMailTypeID
@@ -727,7 +727,7 @@ Public Class clsEmailDocumentTemplate
             ' The type's text value names the SQL_Statements row and the grid info lines that
             ' GetDebtor receives as sFieldsGetFrom. A blank value makes GetDebtor show its message
             ' and return Nothing.
-            sValue = clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.CreditNotes, typConnection, GetTextValue)
+            sValue = clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.CreditNotes, typConnection, ReturnTypes.Value)
 
             riReportInterface.BindingContext = New BindingContext
 
@@ -744,7 +744,7 @@ Public Class clsEmailDocumentTemplate
 
             dtsEmailContentTemplate = typConnection.prmParameters.GetParamDataset("EMAIL_FIELD_MATCH_DEBTOR_CREDITNOTES", True, False)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False Then
                 Dim dtTable As DataTable = dtsEmailContentTemplate.Tables(0)
                 For dr = 0 To dtTable.Rows.Count - 1
                     hstExportFields(dtTable.Rows(dr).Item("Code").ToString.ToLower) = dtTable.Rows(dr).Item("Description").ToString
@@ -753,7 +753,7 @@ Public Class clsEmailDocumentTemplate
 
             dtsEmailContentTemplate = typConnection.prmParameters.GetParamDataset("DOCUMENT_COMPANY_INFO_FIELD_MATCH", True, False)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False Then
                 Dim dtTable As DataTable = dtsEmailContentTemplate.Tables(0)
                 For dr = 0 To dtTable.Rows.Count - 1
                     hstInfoCompanyFields(dtTable.Rows(dr).Item("Code").ToString.ToLower) = dtTable.Rows(dr).Item("Description").ToString
@@ -810,7 +810,7 @@ Public Class clsEmailDocumentTemplate
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetEmailTemplate_Debtor_Statement(ByVal lDebtorID As Long, _
-                               ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars) As cls_EmailDocumentTemplate
+                               ByVal typConnection As clsConnectionVars) As cls_EmailDocumentTemplate
 
         ' Same flow for a debtor statement. The captions come from DOCUMENT_DEBTOR_FIELD_MATCH,
         ' and the statement name is the DebtorStatement type's text value.
@@ -839,7 +839,7 @@ Public Class clsEmailDocumentTemplate
             Dim sRTFFilePath As String = clsDirectoryConfig.GetDirectoryPath(eDirectoryType.EmailTemplate, typConnection)
 
             ' Get default template for letter.
-            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.DebtorStatement, typConnection, GetNumValue))
+            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.DebtorStatement, typConnection, ReturnTypes.ID))
             If lExportMailTypeID < 1 Then Exit Function
 
             sCondition = " where Active = " & 1 & " and TemplateForID = " & lExportMailTypeID
@@ -851,7 +851,7 @@ Public Class clsEmailDocumentTemplate
                 Exit Function
             End If
 
-            sValue = clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.DebtorStatement, typConnection, GetTextValue)
+            sValue = clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.DebtorStatement, typConnection, ReturnTypes.Value)
 
             riReportInterface.BindingContext = New BindingContext
 
@@ -868,7 +868,7 @@ Public Class clsEmailDocumentTemplate
 
             dtsEmailContentTemplate = typConnection.prmParameters.GetParamDataset("DOCUMENT_DEBTOR_FIELD_MATCH", True, False)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False Then
                 Dim dtTable As DataTable = dtsEmailContentTemplate.Tables(0)
                 For dr = 0 To dtTable.Rows.Count - 1
                     hstExportFields(dtTable.Rows(dr).Item("Code").ToString.ToLower) = dtTable.Rows(dr).Item("Description").ToString
@@ -877,7 +877,7 @@ Public Class clsEmailDocumentTemplate
 
             dtsEmailContentTemplate = typConnection.prmParameters.GetParamDataset("DOCUMENT_COMPANY_INFO_FIELD_MATCH", True, False)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsEmailContentTemplate) = TrueFalseErrorType.False Then
                 Dim dtTable As DataTable = dtsEmailContentTemplate.Tables(0)
                 For dr = 0 To dtTable.Rows.Count - 1
                     hstInfoCompanyFields(dtTable.Rows(dr).Item("Code").ToString.ToLower) = dtTable.Rows(dr).Item("Description").ToString
@@ -1069,7 +1069,7 @@ Public Class clsEmailDocumentTemplate
             Dim dtsEmailTemplate As DataSet
             Dim sSQL As String = ""
 
-            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(eType, typConnection, GetNumValue))
+            lExportMailTypeID = Val(clsEmailAndExportTypeVar.GetValue(eType, typConnection, ReturnTypes.ID))
             ' TOP 1 has no ORDER BY, so with several active templates of the type the database
             ' decides which row is read.
             sSQL = "SELECT TOP 1 ReceiverEmailTypeID FROM EmailTemplate WHERE Active = 1 AND TemplateForID = " & lExportMailTypeID
@@ -1077,17 +1077,17 @@ Public Class clsEmailDocumentTemplate
             dtsEmailTemplate = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsEmailTemplate)
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     ' Error getting dataset.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
                     Exit Function
 
-                Case DBConnector.TrueFalseErrorType.True_
+                Case DBConnector.TrueFalseErrorType.True
                     ' No template found.
 
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsEmailTemplate.Tables(0).Rows(0)
                         GetTemplateEmailTypeID = .Item("ReceiverEmailTypeID")
                     End With
@@ -1185,7 +1185,7 @@ Public Class clsEmailDocumentTemplate
             dsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTemp)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     ' Error getting dataset.
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
@@ -1194,11 +1194,11 @@ Public Class clsEmailDocumentTemplate
                     ' not go ahead.
                     Return True
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     ' Return True because there is already an active template for this type
                     Return True
 
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     ' Return false because there is no active template for this type
                     Return False
 
@@ -1300,7 +1300,7 @@ Public Class clsEmailDocumentTemplate
             sbSQL.Replace("%DebtorID%", iDebtorID)
             ' Val turns the parameter ID into a number; a missing or non-numeric value gives 0.
             ' This method reads the parameter on every call and does not use the shared cache.
-            sbSQL.Replace("%FaxTypeID%", Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.PARAM_CODE, 1, SearchParam_SortByTypes.PARAM_BY_ID)))
+            sbSQL.Replace("%FaxTypeID%", Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID)))
             sFaxNo = GetDefaultFaxNo(iDebtorID, typConnection)
             ' The fax number, telephone number and author name sit inside quoted literals in the
             ' stored statement, so SQLTextValue doubles their single quotes. Captions from the
@@ -1322,12 +1322,12 @@ Public Class clsEmailDocumentTemplate
 
             Dim dtsFields As DataSet = clsGridInfo.GetGridInfoLines(sFieldsGetFrom, typConnection)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFields)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     For dr = 0 To dtsFields.Tables(0).Rows.Count - 1
 
                         With dtsFields.Tables(0).Rows(dr)
@@ -1444,19 +1444,19 @@ Public Class clsEmailDocumentTemplate
 
             ' DatasetIsEmpty takes a DataSet, so the view's parent dataset is passed.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dvSQL.Table.DataSet)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     ' Error getting dataset.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
                     Exit Function
 
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     ' SQL statement not found.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, "SQL Statement for Document Template " & sFieldsGetFrom & " not found.", MsgBoxStyle.Critical)
                     Exit Function
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     sSQL = dvSQL.Item(0)("SQL_Statement").ToString
             End Select
 
@@ -1466,12 +1466,12 @@ Public Class clsEmailDocumentTemplate
 
             Dim dtsFields As DataSet = clsGridInfo.GetGridInfoLines(sFieldsGetFrom, typConnection)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFields)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     For dr = 0 To dtsFields.Tables(0).Rows.Count - 1
 
                         With dtsFields.Tables(0).Rows(dr)
@@ -1581,7 +1581,7 @@ Public Class clsEmailDocumentTemplate
             ' of the process. A changed TELEPHONE_TYPE parameter is therefore not picked up until
             ' the process restarts.
             If _lFaxTypeID = 0 Then
-                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.PARAM_CODE, 1, SearchParam_SortByTypes.PARAM_BY_ID))
+                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID))
             End If
 
             sSQL = "SELECT SQL_Statement FROM SQL_Statements WHERE Name = " & typConnection.dbcConnector.Str2SQL(sFieldsGetFrom)
@@ -1627,12 +1627,12 @@ Public Class clsEmailDocumentTemplate
 
             Dim dtsFields As DataSet = clsGridInfo.GetGridInfoLines(sFieldsGetFrom, typConnection)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFields)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     For dr = 0 To dtsFields.Tables(0).Rows.Count - 1
 
                         With dtsFields.Tables(0).Rows(dr)
@@ -1726,7 +1726,7 @@ Public Class clsEmailDocumentTemplate
             Dim sDBName As String = ""
 
             If _lFaxTypeID = 0 Then
-                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.PARAM_CODE, 1, SearchParam_SortByTypes.PARAM_BY_ID))
+                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID))
             End If
 
             sSQL = "SELECT SQL_Statement FROM SQL_Statements WHERE Name = " & typConnection.dbcConnector.Str2SQL(sFieldsGetFrom)
@@ -1766,12 +1766,12 @@ Public Class clsEmailDocumentTemplate
 
             Dim dtsFields As DataSet = clsGridInfo.GetGridInfoLines(sFieldsGetFrom, typConnection)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFields)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     For dr = 0 To dtsFields.Tables(0).Rows.Count - 1
 
                         With dtsFields.Tables(0).Rows(dr)
@@ -1847,7 +1847,7 @@ Public Class clsEmailDocumentTemplate
 
         Try
 
-            Dim sTemp As String = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.Code, enumExportMailTypeNumField1, GetTextValue, False, False)
+            Dim sTemp As String = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.Code, enumExportMailTypeNumField1, ReturnTypes.Value, False, False)
             Dim sSQL As String = ""
 
             If sTemp = "" Then
@@ -1919,7 +1919,7 @@ Public Class clsEmailDocumentTemplate
                 dtsDocumentSender = typConnection.dbcConnector.GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dtsDocumentSender)
-                    Case TrueFalseErrorType.False_
+                    Case TrueFalseErrorType.False
                         With dtsDocumentSender.Tables(0)
                             ' Proceed
                             If .Columns.Contains("SenderID") Then
@@ -1934,7 +1934,7 @@ Public Class clsEmailDocumentTemplate
                             End If
                         End With
 
-                    Case TrueFalseErrorType.True_
+                    Case TrueFalseErrorType.True
                         ' No sender found on the document.
 
                     Case Else
@@ -2026,12 +2026,12 @@ Public Class clsEmailDocumentTemplate
                 dtsDocumentSender = typConnection.dbcConnector.GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dtsDocumentSender)
-                    Case TrueFalseErrorType.False_
+                    Case TrueFalseErrorType.False
                         ' ReceiverID is converted from text to Long implicitly; a non-numeric
                         ' value throws into the catch.
                         lDocumentReceiverReferenceID = dtsDocumentSender.Tables(0).Rows(0).Item("ReceiverID").ToString
 
-                    Case TrueFalseErrorType.True_
+                    Case TrueFalseErrorType.True
                         ' No receiver found.
 
                     Case Else
@@ -2076,7 +2076,7 @@ Public Class clsEmailDocumentTemplate
             Dim sGLPeriod As String = ""
 
             If _lFaxTypeID = 0 Then
-                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.PARAM_CODE, 1, SearchParam_SortByTypes.PARAM_BY_ID))
+                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID))
             End If
             sSQL = "SELECT SQL_Statement FROM SQL_Statements WHERE Name = " & typConnection.dbcConnector.Str2SQL(sFieldsGetFrom)
             dvSQL = typConnection.dbcConnector.GetDataView(sSQL)
@@ -2230,12 +2230,12 @@ Public Class clsEmailDocumentTemplate
             Dim dtsFields As DataSet = clsGridInfo.GetGridInfoLines(sFieldsGetFrom, typConnection)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFields)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                                  typConnection.dbcConnector.GetErrorException, _
                                                                  MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     For dr = 0 To dtsFields.Tables(0).Rows.Count - 1
 
                         With dtsFields.Tables(0).Rows(dr)
@@ -2309,7 +2309,7 @@ Public Class clsEmailDocumentTemplate
             Dim sDBName As String = ""
 
             If _lFaxTypeID = 0 Then
-                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.PARAM_CODE, 1, SearchParam_SortByTypes.PARAM_BY_ID))
+                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID))
             End If
 
             sSQL = "SELECT SQL_Statement FROM SQL_Statements WHERE Name = " & typConnection.dbcConnector.Str2SQL(sFieldsGetFrom)
@@ -2336,12 +2336,12 @@ Public Class clsEmailDocumentTemplate
 
             Dim dtsFields As DataSet = clsGridInfo.GetGridInfoLines(sFieldsGetFrom, typConnection)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFields)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     For dr = 0 To dtsFields.Tables(0).Rows.Count - 1
 
                         With dtsFields.Tables(0).Rows(dr)
@@ -2414,7 +2414,7 @@ Public Class clsEmailDocumentTemplate
             Dim sDBName As String = ""
 
             If _lFaxTypeID = 0 Then
-                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.PARAM_CODE, 1, SearchParam_SortByTypes.PARAM_BY_ID))
+                _lFaxTypeID = Val(typConnection.prmParameters.GetParamID("TELEPHONE_TYPE", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID))
             End If
 
             sSQL = "SELECT SQL_Statement FROM SQL_Statements WHERE Name = " & typConnection.dbcConnector.Str2SQL(sFieldsGetFrom)
@@ -2442,12 +2442,12 @@ Public Class clsEmailDocumentTemplate
 
             Dim dtsFields As DataSet = clsGridInfo.GetGridInfoLines(sFieldsGetFrom, typConnection)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFields)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     For dr = 0 To dtsFields.Tables(0).Rows.Count - 1
 
                         With dtsFields.Tables(0).Rows(dr)
@@ -2595,10 +2595,10 @@ Public Class clsEmailDocumentTemplate
                 dsTemp = .GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dsTemp)
-                    Case DBConnector.TrueFalseErrorType.False_
+                    Case DBConnector.TrueFalseErrorType.False
                         GetDefaultFaxNo = dsTemp.Tables(0).Rows(0).Item("TelephoneNo").ToString
 
-                    Case DBConnector.TrueFalseErrorType.True_
+                    Case DBConnector.TrueFalseErrorType.True
                         ' No fax number found.
 
                     Case Else
@@ -2633,10 +2633,10 @@ Public Class clsEmailDocumentTemplate
                 dsTemp = .GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dsTemp)
-                    Case DBConnector.TrueFalseErrorType.False_
+                    Case DBConnector.TrueFalseErrorType.False
                         GetDefaultTelephoneNo = dsTemp.Tables(0).Rows(0).Item("TelephoneNo").ToString
 
-                    Case DBConnector.TrueFalseErrorType.True_
+                    Case DBConnector.TrueFalseErrorType.True
                         ' No telephone number found.
 
                     Case Else
@@ -2672,16 +2672,16 @@ Public Class clsEmailDocumentTemplate
             dtsSystemNotes = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSystemNotes)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException, _
                                             MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     ' Proceed
                     GetUserFullName = dtsSystemNotes.Tables(0).Rows(0).Item(0)
 
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     GetUserFullName = ""
 
             End Select
@@ -2756,7 +2756,7 @@ Public Class clsEmailDocumentTemplate
     ''' can still be active.
     ''' </summary>
     Friend Shared Function GetSQL_Update_EmailTemplateFor(ByVal lID As Long, ByVal lTemplateID As Long, ByVal lUserID As Long, _
-                                      ByVal typConnection As CentralHandlerLibrary.CentralHandler.clsConnectionVars) As String
+                                      ByVal typConnection As clsConnectionVars) As String
 
         GetSQL_Update_EmailTemplateFor = ""
 

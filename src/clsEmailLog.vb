@@ -43,8 +43,8 @@ Public Class clsEmailLog
 
             ' Val turns the parameter's value ID into a number, so a run type without a
             ' parameter gives 0. Only the single-reference CreateEmailLog guards against that.
-            typLogDetail.RunningTypeID = Val(clsEmailLogRunTypeVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.ValueID))
-            typLogDetail.StatusID = Val(clsEmailLogHeaderStatusVar.GetValue(EnumEmailLogStatus.Pending, typConnection, ManageParameters.ReturnTypes.ValueID))
+            typLogDetail.RunningTypeID = Val(clsEmailLogRunTypeVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.ID))
+            typLogDetail.StatusID = Val(clsEmailLogHeaderStatusVar.GetValue(EnumEmailLogStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
             typLogDetail.CreateByID = typConnection.chlHandler.UserID
             typLogDetail.LastUserID = typConnection.chlHandler.UserID
             ' This is empty on the single-reference path; the list path passes the statement
@@ -103,9 +103,9 @@ Public Class clsEmailLog
             typEmailLogLine.RefID = lReferenceID
             typEmailLogLine.RefNo = sReferenceNo
             typEmailLogLine.GroupID = 0
-            typEmailLogLine.GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Created, typConnection, ManageParameters.ReturnTypes.ValueID)
-            typEmailLogLine.StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Created, typConnection, ManageParameters.ReturnTypes.ValueID)
-            typEmailLogLine.TypeID = Val(clsEmailLogDetailRunTypeVar.GetValue(eEmailLogDetailRunType, typConnection, ManageParameters.ReturnTypes.ValueID))
+            typEmailLogLine.GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Created, typConnection, ManageParameters.ReturnTypes.ID)
+            typEmailLogLine.StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Created, typConnection, ManageParameters.ReturnTypes.ID)
+            typEmailLogLine.TypeID = Val(clsEmailLogDetailRunTypeVar.GetValue(eEmailLogDetailRunType, typConnection, ManageParameters.ReturnTypes.ID))
             typEmailLogLine.NumField1 = lNumfield1
             typEmailLogLine.NumField2 = lNumfield2
             typEmailLogLine.Emailbody = sEmailBody
@@ -149,7 +149,7 @@ Public Class clsEmailLog
             Dim sSQLLogHeaderID As String = " @EmailLogHeaderID "
 
             'header
-            If Val(clsEmailLogRunTypeVar.GetValue(eEmailLogHeaderRunType, typConnection, ManageParameters.ReturnTypes.ValueID)) = 0 Then
+            If Val(clsEmailLogRunTypeVar.GetValue(eEmailLogHeaderRunType, typConnection, ManageParameters.ReturnTypes.ID)) = 0 Then
                 CreateEmailLog = False
                 typConnection.chlHandler.LogError("CreateEmailLog", "No Reference type Param found to match EnumEmailLogRunType of " & eEmailLogHeaderRunType)
                 Exit Function
@@ -389,7 +389,7 @@ Public Class clsEmailLog
                 ' cleared from the connector, so the next code that checks the connector does
                 ' not report it again.
                 Select Case DbInterface.DatasetIsEmpty(ds)
-                    Case DBConnector.TrueFalseErrorType.Unknown
+                    Case DBConnector.TrueFalseErrorType.Error
                         _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, DbInterface.GetErrorException, MsgBoxStyle.Critical)
                         DbInterface.ClearErrorException()
                         Exit Function
@@ -525,7 +525,7 @@ Public Class clsEmailLog
                     ' have no case above and reach this branch.
                     If clsParamVar.GetFlag(_typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.ID,
                                            typEmailLogLine._HeaderEmailAndExportType,
-                                           ManageParameters.ReturnTypes.CompareField,
+                                           ManageParameters.ReturnTypes.FlagField1,
                                            False) = True Then
 
                         CreateEmail = clsEmail_Generic.CreateEmail(typEmailLogLine, _typConnection)
@@ -587,7 +587,7 @@ Public Class clsEmailLog
             ' POD documents go with invoices only when the EMAILPOD_WITHINVOICE default equals
             ' the Yes parameter's value ID. Val turns both sides into numbers, so a missing
             ' value becomes 0.
-            If Val(_typConsignmentDefaults.GetValue("EMAILPOD_WITHINVOICE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(_typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ValueID)) Then
+            If Val(_typConsignmentDefaults.GetValue("EMAILPOD_WITHINVOICE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(_typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 bWithinInvoice = True
             End If
 
@@ -741,7 +741,7 @@ Public Class clsEmailLog
                         ' This is the same EXPORT_MAILING_TYPE check as in CreateEmail, so a
                         ' line that got a generic e-mail there gets generic attachments here.
                         ' Otherwise the list stays empty.
-                        If clsParamVar.GetFlag(_typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.ID, typEmailLogLines._HeaderEmailAndExportType, ManageParameters.ReturnTypes.CompareField, False) = True Then
+                        If clsParamVar.GetFlag(_typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.ID, typEmailLogLines._HeaderEmailAndExportType, ManageParameters.ReturnTypes.FlagField1, False) = True Then
                             Using objEmail As New clsEmail_Generic
                                 attachments = objEmail.GetMailAttachments(typEmailLogLines, _typConnection, sOutputFolder)
                             End Using
@@ -1234,7 +1234,7 @@ Public Class clsEmailLog
                     Dim ds As DataSet = _typConnection.dbcConnector.GetDataSet(sSQL)
 
                     Select Case _typConnection.dbcConnector.DatasetIsEmpty(ds)
-                        Case DBConnector.TrueFalseErrorType.Unknown
+                        Case DBConnector.TrueFalseErrorType.Error
                             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                             Exit Function
                         Case DBConnector.TrueFalseErrorType.False
@@ -1391,7 +1391,7 @@ Public Class clsEmailLog
                     Dim ds As DataSet = _typConnection.dbcConnector.GetDataSet(sSQL)
 
                     Select Case _typConnection.dbcConnector.DatasetIsEmpty(ds)
-                        Case DBConnector.TrueFalseErrorType.Unknown
+                        Case DBConnector.TrueFalseErrorType.Error
                             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                             Exit Function
                         Case DBConnector.TrueFalseErrorType.False
@@ -2557,18 +2557,18 @@ Public Class clsEmailLog
                 Dim typHeader As New cls_EmailLogHeader
                 Dim typLine As New cls_EmailLogLines
 
-                lRunTypeID = Val(clsEmailLogRunTypeVar.GetValue(EnumEmailLogRunType.RejectedCustomerOrder, _typConnection, ManageParameters.ReturnTypes.ValueID))
+                lRunTypeID = Val(clsEmailLogRunTypeVar.GetValue(EnumEmailLogRunType.RejectedCustomerOrder, _typConnection, ManageParameters.ReturnTypes.ID))
                 typHeader.RunningTypeID = lRunTypeID
-                typHeader.StatusID = Val(clsEmailLogHeaderStatusVar.GetValue(EnumEmailLogStatus.Pending, _typConnection, ManageParameters.ReturnTypes.ValueID))
+                typHeader.StatusID = Val(clsEmailLogHeaderStatusVar.GetValue(EnumEmailLogStatus.Pending, _typConnection, ManageParameters.ReturnTypes.ID))
                 typHeader.CreateByID = _typConnection.chlHandler.UserID
                 typHeader.LastUserID = _typConnection.chlHandler.UserID
 
                 typLine.LastUserID = _typConnection.chlHandler.UserID
                 typLine.RefID = typOrder.CustomerID
                 typLine.RefNo = typOrder.Reference
-                typLine.GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Created, _typConnection, ManageParameters.ReturnTypes.ValueID)
-                typLine.StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Created, _typConnection, ManageParameters.ReturnTypes.ValueID)
-                typLine.TypeID = Val(clsEmailLogDetailRunTypeVar.GetValue(EnumEmailLogDetailRunType.RejectedCustomerOrder, _typConnection, ManageParameters.ReturnTypes.ValueID))
+                typLine.GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Created, _typConnection, ManageParameters.ReturnTypes.ID)
+                typLine.StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Created, _typConnection, ManageParameters.ReturnTypes.ID)
+                typLine.TypeID = Val(clsEmailLogDetailRunTypeVar.GetValue(EnumEmailLogDetailRunType.RejectedCustomerOrder, _typConnection, ManageParameters.ReturnTypes.ID))
                 typLine.NumField1 = lProductID
                 typLine.NumField2 = typOrder.CustomerID
                 typLine.TextField1 = typOrder.Reference

@@ -5,10 +5,10 @@ Imports SystemPublicInterface
 
 
 Public Class clsEmailLogDetailRunTypeVar
-	Public Shared Function GetValue(ByVal eType As EnumEmailLogDetailRunType, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.NumericField1) As String
+	Public Shared Function GetValue(ByVal eType As EnumEmailLogDetailRunType, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.NumField1) As String
 		' Matches the row whose NumField1 equals the enum's numeric value; NumericField1 is
 		' always returned.
-		Return clsParamVar.GetValue(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "NumField1 = " & Val(eType), ManageParameters.ReturnTypes.NumericField1)
+		Return clsParamVar.GetValue(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "NumField1 = " & Val(eType), ManageParameters.ReturnTypes.NumField1)
 	End Function
 	Public Shared Function GetEnum(ByVal lID As Long, ByVal typConnection As clsConnectionVars) As EnumEmailLogDetailRunType
 		' lID is matched against the row ID, not NumField1.

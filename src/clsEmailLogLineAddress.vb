@@ -272,7 +272,7 @@ Public Class clsEmailLogLineAddress
             ' DatasetIsEmpty has three results: Unknown is a query error, False means rows were
             ' found, and True means none were found. The True case returns the empty object.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(aDataSet)
-                Case DBConnector.TrueFalseErrorType.Unknown
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
                     ' Only the first row is used when the clause matches several.
@@ -309,7 +309,7 @@ Public Class clsEmailLogLineAddress
             Dim aDataSet As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(aDataSet)
-                Case DBConnector.TrueFalseErrorType.Unknown
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
                     For Each tblRow As DataRow In aDataSet.Tables(0).Rows
@@ -339,7 +339,7 @@ Public Class clsEmailLogLineAddress
 
             Dim eCheck As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(aDataSet)
             Select Case eCheck
-                Case DBConnector.TrueFalseErrorType.Unknown
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False

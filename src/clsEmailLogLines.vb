@@ -47,7 +47,7 @@ Public Class clsEmailLogLines : Implements IDisposable
                     typEmailLogLines.SendAsOneEmail = row("SendAsOneEmail")
                     typEmailLogLines._HeaderEmailAndExportType = row("HeaderEmailAndExportType")
                     row = Nothing
-                Case DBConnector.TrueFalseErrorType.Err_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -614,7 +614,7 @@ Public Class clsEmailLogLines : Implements IDisposable
 
             With typConnection.dbcConnector
                 dtsEmailLogLines = .GetDataSet(strSQL)
-                If .DatasetIsEmpty(dtsEmailLogLines) = DBConnector.TrueFalseErrorType.Err_Error Then
+                If .DatasetIsEmpty(dtsEmailLogLines) = DBConnector.TrueFalseErrorType.Error Then
                     ' error handling
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                 End If
@@ -773,9 +773,9 @@ Public Class clsEmailLogLines : Implements IDisposable
             strSQL &= " LEFT JOIN EmailLogLineAddress ON EmailLogLineAddress.EmailLogLineID = EmailLogLines.ID AND EmailLogLines.SendAsOneEmail = 0 "
             strSQL &= " WHERE EmailLogLines.StatusID IN "
             strSQL &= " ( " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.ID, False))
-            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Sent, ManageParameters.ReturnTypes.ID, False))
+            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Send_Successful, ManageParameters.ReturnTypes.ID, False))
             strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Scheduled, ManageParameters.ReturnTypes.ID, False))
-            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Error, ManageParameters.ReturnTypes.ID, False))
+            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Send_Fail, ManageParameters.ReturnTypes.ID, False))
             strSQL &= " ) "
             ' LastUpdated is compared with a time taken from the client clock. The insert and
             ' update statements in this class set LastUpdated with the server's getdate().
@@ -783,7 +783,7 @@ Public Class clsEmailLogLines : Implements IDisposable
 
             dtsEmailLogLines = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsEmailLogLines)
-                Case DBConnector.TrueFalseErrorType.Err_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     ' error handling
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False

@@ -36,19 +36,19 @@ Public Class clsEmailServer
             If Not bOverride And _bInitialised Then Return
             If Not bOverride And Not Date.Compare(_dteLastInitialised, Now.AddHours(-1)) < 0 And _bInitialised Then Return
             With typConnection
-                _sSMTPServer = .prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.SearchParam_SortByCode, "SMTP_SERVER").TextField1
+                _sSMTPServer = .prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.Code, "SMTP_SERVER").TextField1
                 ' A system preference wins. The config file is used only when the preference is
                 ' empty.
                 If _sSMTPServer = "" Then
                     _sSMTPServer = GetConfig("SMTPSERVER", typConnection).Trim
                 End If
-                _iTimeLimit = .prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.SearchParam_SortByCode, "EMAIL_TIMELIMIT").NumField1
+                _iTimeLimit = .prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.Code, "EMAIL_TIMELIMIT").NumField1
                 ' Zero means not set. Val turns a missing or non-numeric config value into 0, so
                 ' the limit can still end up 0.
                 If _iTimeLimit = 0 Then
                     _iTimeLimit = Val(GetConfig("EMAIL_TIMELIMIT", typConnection).Trim)
                 End If
-                _iSendLimit = .prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.SearchParam_SortByCode, "EMAIL_SENDLIMIT").NumField1
+                _iSendLimit = .prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.Code, "EMAIL_SENDLIMIT").NumField1
                 If _iSendLimit = 0 Then
                     _iSendLimit = Val(GetConfig("EMAIL_SENDLIMIT", typConnection).Trim)
                 End If

@@ -53,17 +53,17 @@ Public Class clsEmail_CRM_Notes
                 ' name. Any other value leaves both empty, so <<TYPECODE>> and <<TYPENAME>> become
                 ' empty.
                 Select Case typParam.NumField1
-                    Case clsCRM_Notes.EnumCRMEntity.Prospect
+                    Case CRM_NotesType.Prospect
                         With clsProspect.GetProspect(.ProspectID, typConnection, False)
                             sCode = .ProspectNo
                             sName = .ProspectName
                         End With
-                    Case clsCRM_Notes.EnumCRMEntity.Debtor
+                    Case CRM_NotesType.Debtor
                         With clsDebtor.GetDebtor(.DebtorID, typConnection, False, False)
                             sCode = .DebtorNo
                             sName = .DebtorName
                         End With
-                    Case clsCRM_Notes.EnumCRMEntity.Creditor
+                    Case CRM_NotesType.Creditor
                         With clsCreditor.GetCreditor(.CreditorID, typConnection, False)
                             sCode = .Code
                             sName = .Name

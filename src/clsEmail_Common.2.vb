@@ -87,9 +87,9 @@ Public Class clsEmail_Common
                 Dim ssBody As String = typEmailLogLine.Emailbody
                 Dim typTask As New cls_SupportTask
 
-                Dim lUserID = clsSupportTask.GetSupportTask(typEmailLogLine.NumField2, typConnection).AssignedTo
+                Dim lUserID = clsSupportTask.GetSupportTask(CLng(typEmailLogLine.NumField2), typConnection).AssignedTo
                 Dim typEmail = New cls_Email
-                typEmail.EmailAddress = clsUser.GetUser(lUserID).Email
+                typEmail.EmailAddress = ICS_Security.clsUser.GetUser(lUserID).Email
                 typEmail.ReferenceType = ReferenceType.USER
                 typEmail.ReferenceID = lUserID
                 typList.Add(typEmail)
@@ -99,7 +99,7 @@ Public Class clsEmail_Common
             ' The allocated user is always added, after the task assignee. If both are the same
             ' user, the address appears twice.
             Dim typEmail2 = New cls_Email
-            typEmail2.EmailAddress = clsUser.GetUser(typSupportNote.AllocatedToID).Email
+            typEmail2.EmailAddress = ICS_Security.clsUser.GetUser(typSupportNote.AllocatedToID).Email
             typEmail2.ReferenceType = ReferenceType.USER
             typEmail2.ReferenceID = typSupportNote.AllocatedToID
             typList.Add(typEmail2)

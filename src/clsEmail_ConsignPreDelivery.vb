@@ -92,7 +92,7 @@ Public Class clsEmail_ConsignPreDelivery
             ' get the senders email address fromnthe sendinglocationID
             clsEmailDocumentTemplate.GetDocumentSendersEmailAddress(typEmailTemplate, typCNPreDeliv.ID, typConnection)
 
-            typSenderReceiver.GetDetails(typCNPreDeliv.SenderReceiverID, "", sRefNo, "", "", AdvancedTextBox.eSearchField.UniqueID, typConnection.chlHandler)
+            typSenderReceiver.GetDetails(typCNPreDeliv.SenderReceiverID, "", sRefNo, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
             With typEmailLogLine
                 .Emailbody = typEmailTemplate._TemplateContent_HTML.ToString

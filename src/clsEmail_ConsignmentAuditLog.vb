@@ -41,9 +41,9 @@ Public Class clsEmail_ConsignmentAuditLog
             ' result is a database error, which is reported before the lookup below runs with ID
             ' 0.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     lScanLogID = CLng(ds.Tables(0).Rows(0).Item("ID"))
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                     'ok nothing to do
                 Case Else
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)

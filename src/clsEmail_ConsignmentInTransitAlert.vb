@@ -269,9 +269,9 @@ Public Class clsEmail_ConsignmentInTransitAlert
             ' The check has three states. The empty case matches neither branch and ends at Return
             ' False.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(datadsFiles)
-                Case DBConnector.TrueFalseErrorType.ErrorCondition
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                Case DBConnector.TrueFalseErrorType.FalseCondition
+                Case DBConnector.TrueFalseErrorType.False
                     sTPIFileName = datadsFiles.Tables(0).Rows(0).Item("FileName").ToString()
                     sTPIDocumentID = datadsFiles.Tables(0).Rows(0).Item("DocStorageID").ToString()
                     Return True

@@ -78,7 +78,7 @@ Public Class clsEmail_CreditorInvoice
             GC.Collect()
             GC.Collect()
             Select Case typCreditorInvoice.AdjustNoteFlag
-                Case eCreditorInvoiceRecType.Normal
+                Case eCreditorInvoiceRecType.Invoice
                     typEmailTemplate = clsEmailTemplate.GetEmailTemplate(EnumEmailAndExportType.CreditorInvoice, typCreditorInvoice.ID, typConnection, False, 0)
                 Case Else
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, New System.Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_35", New String() {CInt(typCreditorInvoice.AdjustNoteFlag), typCreditorInvoice.ID})), MsgBoxStyle.Critical)

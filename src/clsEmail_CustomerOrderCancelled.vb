@@ -71,7 +71,7 @@ Public Class clsEmail_CustomerOrderCancelled
                 ' Blank addresses are skipped silently. If every address is blank, the line is
                 ' still returned with none.
                 If typEmailHeader.EmailAddress.Trim <> "" Then
-                    typEmailLogLine.AddNewAddress(typEmailHeader.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.ParamID_byParamNum, False))
+                    typEmailLogLine.AddNewAddress(typEmailHeader.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.NumField1, False))
                 End If
             Next
 

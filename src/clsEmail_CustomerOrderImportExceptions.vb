@@ -252,7 +252,7 @@ Public Class clsEmail_CustomerOrderImportExceptions
             ' file.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
 
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, "Error creating Dataset" & typConnection.dbcConnector.GetErrorException.ToString, MsgBoxStyle.Critical)
                     Exit Function
 

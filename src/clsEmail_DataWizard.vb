@@ -141,8 +141,8 @@ Public Class clsEmail_DataWizard
                 .Subject = clsEmail_Common.ReplaceHashValues(.Subject, htVariables, typConnection)
                 .Emailbody = clsEmail_Common.ReplaceHashValues(.Emailbody, htVariables, True, typConnection)
                 ' The line and its group both start as Pending.
-                .StatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ParamID))
-                .GroupStatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ParamID))
+                .StatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
+                .GroupStatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
                 ' The file name gets the same placeholder values as the subject. It is stored
                 ' in TextField3 and read back as the attachment name when the document is
                 ' rebuilt at send time.
@@ -191,8 +191,8 @@ Public Class clsEmail_DataWizard
                 .Subject = typEmailTemplate.Subject
                 .Subject = clsEmail_Common.ReplaceHashValues(.Subject, htVariables, typConnection)
                 .Emailbody = clsEmail_Common.ReplaceHashValues(.Emailbody, htVariables, True, typConnection)
-                .StatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ParamID))
-                .GroupStatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ParamID))
+                .StatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
+                .GroupStatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
                 .TextField3 = clsEmail_Common.ReplaceHashValues(typEmailTemplate.Filename, htVariables, typConnection)
                 ' SendAsOneEmail is not set here, so it keeps whatever value the incoming line
                 ' already had.

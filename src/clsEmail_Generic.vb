@@ -73,8 +73,8 @@ Public Class clsEmail_Generic
         .ReplyTo = typEmailTemplate.ReplyTo
         .Sender = typEmailTemplate.Sender
 
-        .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, Return_ID)
-        .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, Return_ID)
+        .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
+        .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
 
         .Subject = typEmailTemplate.Subject
         .Subject = clsEmail_Common.ReplaceHashValues(.Subject, htValues, typConnection)

@@ -25,7 +25,7 @@ Public Class clsEmail_Invoice
     ''' most that one line. It is empty when there are no receivers or when an error occurs
     ''' before the line is added.
     ''' </summary>
-    Private Shared Function GetEmailLogLines(ByVal typInvoice As cls_FMS_InvoiceHeader, ByVal typEmailReceivers As List(Of clsEmail.cls_Email), typEmailTemplate As cls_EmailDocumentTemplate, ByVal typEmailLogLine As cls_EmailLogLines, ByVal typConnection As clsConnectionVars) As List(Of cls_EmailLogLines)
+    Private Shared Function GetEmailLogLines(ByVal typInvoice As cls_FMS_InvoiceHeader, ByVal typEmailReceivers As List(Of cls_Email), typEmailTemplate As cls_EmailDocumentTemplate, ByVal typEmailLogLine As cls_EmailLogLines, ByVal typConnection As clsConnectionVars) As List(Of cls_EmailLogLines)
         Dim lstEmailLogLine As New List(Of cls_EmailLogLines)
 
         Try
@@ -85,7 +85,7 @@ Public Class clsEmail_Invoice
         Try
             Dim lstEmailLogLines As New List(Of cls_EmailLogLines)
             Dim typInvoice As cls_FMS_InvoiceHeader
-            Dim typEmailReceivers As List(Of clsEmail.cls_Email)
+            Dim typEmailReceivers As List(Of cls_Email)
             Dim typEmailTemplate As New cls_EmailDocumentTemplate
 
             typInvoice = clsInvoiceHeader.GetFMS_InvoiceHeader(typEmailLogLine.RefID, typConnection)
@@ -113,13 +113,13 @@ Public Class clsEmail_Invoice
             ' party. Its default address is used only when no address of the template's
             ' receiver type exists.
             If (clsParamVar.GetEnum(typConnection, "INVOICE_RUN_TYPE", typInvoice.NumField10) = eInvoiceRunType.Manual_Invoice AndAlso typInvoice.NumField6 > 0) Then
-                Dim typEmails As List(Of clsEmail.cls_Email)
+                Dim typEmails As List(Of cls_Email)
 
-                typEmails = clsEmail.GetEmails(clsEmail.ReferenceType.SENDERRECEIVER, typInvoice.NumField6, typConnection, typEmailTemplate.ReceiverEmailTypeID)
+                typEmails = clsEmail.GetEmails(ReferenceType.SENDERRECEIVER, typInvoice.NumField6, typConnection, typEmailTemplate.ReceiverEmailTypeID)
 
                 If typEmails Is Nothing OrElse typEmails.Count = 0 Then
-                    Dim typEmail As clsEmail.cls_Email
-                    typEmail = clsEmail.GetDefaultEmail(clsEmail.ReferenceType.SENDERRECEIVER, typInvoice.NumField6, typConnection)
+                    Dim typEmail As cls_Email
+                    typEmail = clsEmail.GetDefaultEmail(ReferenceType.SENDERRECEIVER, typInvoice.NumField6, typConnection)
 
                     If typEmail.EmailAddress <> "" Then
                         typEmailReceivers.Add(typEmail)
@@ -209,7 +209,7 @@ FinishOff:
                     If eRType = eInvoiceRecordType.CreditNotes Then
                         bCreated = PrintSingleInvoice(lInvoiceID, enumICSFormsReportItem.TMS_CreditNote, sOutputFolder, sFileName, typConnection)
 
-                    ElseIf typInvHead.NumField3 = Val(typConnection.prmParameters.GetParamID("INVOICE_TYPE", ManageParameters.SearchParam_Types.AbsoluteMatch, 1, ManageParameters.SearchParam_SortByTypes.NameAsc)) Then
+                    ElseIf typInvHead.NumField3 = Val(typConnection.prmParameters.GetParamID("INVOICE_TYPE", ManageParameters.SearchParam_Types.NumField1, 1, ManageParameters.SearchParam_SortByTypes.ID)) Then
                         bCreated = PrintSingleInvoice(lInvoiceID, enumICSFormsReportItem.TMS_Invoice_Detailed, sOutputFolder, sFileName, typConnection)
                     Else
                         bCreated = PrintSingleInvoice(lInvoiceID, enumICSFormsReportItem.TMS_Invoice_Consolidated, sOutputFolder, sFileName, typConnection)
@@ -313,11 +313,11 @@ FinishOff:
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Function
 
-                Case DBConnector.TrueFalseErrorType.True_
+                Case DBConnector.TrueFalseErrorType.True
                     Exit Function
             End Select
 

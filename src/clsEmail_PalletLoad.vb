@@ -30,8 +30,8 @@ Public Class clsEmail_PalletLoad
                 .Subject = typEmailTemplate.Subject
                 'Perform replacement for Template and Filename.
                 .Subject = Replace(.Subject, "<<LOADNO>>", typPalletLoad.LoadNo)
-                .StatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ParamID))
-                .GroupStatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ParamID))
+                .StatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
+                .GroupStatusID = CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
                 .TextField3 = sFilename
                 ' Unlike the DataWizard path, the single-e-mail setting here comes from the
                 ' template, not from a schedule config value.

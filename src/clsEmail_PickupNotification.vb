@@ -43,7 +43,7 @@ Public Class clsEmail_PickupNotification
                 Return False
             End If
 
-            typEmailReceivers = clsEmail.GetEmails(ReferenceType.SENDERRECEIVER, typConsignment.SenderID, typConnection, typEmailTemplate.ReceiverEmailTypeID())
+            typEmailReceivers = clsEmail.GetEmails(ReferenceType.SENDERRECEIVER, typConsignment.SenderID, typConnection, typEmailTemplate.ReceiverEmailTypeID)
             ' When no address of the template's receiver type exists, the sender's default
             ' addresses are used instead.
             If typEmailReceivers.Count = 0 Then
@@ -95,8 +95,8 @@ Public Class clsEmail_PickupNotification
                 .ReplyTo = typEmailTemplate.ReplyTo
                 .RefNo = typConsignment.Consignment_Number
                 .Sender = typEmailTemplate.Sender
-                .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ReturnID)
-                .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ReturnID)
+                .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
+                .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
                 .Subject = typEmailTemplate.Subject
                 .Subject = clsEmail_Common.ReplaceHashValues(.Subject, hsTbl, typConnection)
                 .Emailbody = typEmailTemplate._TemplateContent_HTML.ToString
@@ -123,7 +123,7 @@ Public Class clsEmail_PickupNotification
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_43", typConsignment.Consignment_Number)), MsgBoxStyle.Critical)
 
                 Else
-                    typEmailLogLine.AddNewAddress(typEmail.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.ReturnNumField1, False))
+                    typEmailLogLine.AddNewAddress(typEmail.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False))
                 End If
             Next
 
@@ -254,7 +254,7 @@ Public Class clsEmail_ConsignmentPOD
 
             ' Receivers are looked up for the debtor and the template's TemplateForID,
             ' filtered by the template's receiver e-mail type.
-            typEmailReceivers = clsEmail_Common.GetDebtor_ReceiverEmail(typConsignment.DebtorID, typEmailTemplate.TemplateForID, typEmailTemplate.ReceiverEmailTypeID(), typConnection)
+            typEmailReceivers = clsEmail_Common.GetDebtor_ReceiverEmail(typConsignment.DebtorID, typEmailTemplate.TemplateForID, typEmailTemplate.ReceiverEmailTypeID, typConnection)
 
 
             If typEmailReceivers.Count < 1 Then
@@ -306,8 +306,8 @@ Public Class clsEmail_ConsignmentPOD
                 .BCC = typEmailLogLine.BCC
                 .ReplyTo = typEmailTemplate.ReplyTo
                 .RefNo = typConsignment.Consignment_Number
-                .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ReturnID)
-                .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ReturnID)
+                .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
+                .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
                 .Subject = typEmailTemplate.Subject
                 .Subject = clsEmail_Common.ReplaceHashValues(.Subject, hsTbl, typConnection)
                 .Emailbody = typEmailTemplate._TemplateContent_HTML.ToString
@@ -324,7 +324,7 @@ Public Class clsEmail_ConsignmentPOD
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_25", typDebtor.DebtorNo, typEmail.EmailAddress)), MsgBoxStyle.Critical)
 
                 Else
-                    typEmailLogLine.AddNewAddress(typEmail.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.ReturnNumField1, False))
+                    typEmailLogLine.AddNewAddress(typEmail.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False))
                 End If
             Next
 
@@ -383,7 +383,7 @@ Public Class clsEmail_ConsignmentPOD
 
 
                     Try
-                        Dim sFileLocation As String = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", ManageParameters.SearchParam_SortByTypes.ParamName, "Default").TextField1
+                        Dim sFileLocation As String = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", ManageParameters.SearchParam_SortByTypes.Code, "Default").TextField1
 
                         ' A missing trailing backslash is added, so "C:\POD" becomes
                         ' "C:\POD\". An empty location stays empty, and the stored filename is
@@ -520,7 +520,7 @@ Public Class clsEmail_ConsignmentPOD
             Dim typEmailLogLine As New cls_EmailLogLines
             Dim typEnd As TMS_TRANS_ENDTYPES
             'find the path
-            sFileLocation = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", ManageParameters.SearchParam_SortByTypes.ParamName, "Default").TextField1
+            sFileLocation = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", ManageParameters.SearchParam_SortByTypes.Code, "Default").TextField1
             If sFileLocation <> "" Then
                 If Right(sFileLocation, 1) <> "\" Then
                     sFileLocation = sFileLocation & "\"
@@ -561,13 +561,13 @@ Public Class clsEmail_ConsignmentPOD
                 ' An empty result returns typAttachments unchanged. A query error is reported
                 ' and cleared on the connector so it does not carry into later calls.
                 Select Case .DatasetIsEmpty(objData)
-                    Case DBConnector.TrueFalseErrorType.Empty
+                    Case DBConnector.TrueFalseErrorType.True
                         Exit Try
-                    Case DBConnector.TrueFalseErrorType.ErrorOcured
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                         .ClearErrorException()
                         Exit Try
-                    Case DBConnector.TrueFalseErrorType.FALSE
+                    Case DBConnector.TrueFalseErrorType.False
                 End Select
             End With
 

@@ -94,7 +94,7 @@ Public Class clsEmail_PurchaseOrder
                     If typEmail.EmailAddress.Trim = "" Then
                         typConnection.chlHandler.Err_Handler("GetEmailLogLines", New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_30", {typCreditor.Code, typEmail.EmailAddress})), MsgBoxStyle.Critical)
                     Else
-                        typEmailLogLine.AddNewAddress(typEmail.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.ID_Name, False))
+                        typEmailLogLine.AddNewAddress(typEmail.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.NumField1, False))
                     End If
                 Next
             End With

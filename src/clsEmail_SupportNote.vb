@@ -24,7 +24,7 @@ Public Class clsEmail_SupportNote
 
             ' strDebtorCode and strCompanyName are passed here and then used for the
             ' <<CUSTOMERCODE>> and <<CUSTOMERNAME>> subject placeholders.
-            typDebtor.GetDetails(typSupportNote.DebtorID, strDebtorCode, strCompanyName, "", "", AdvancedTextBox.eSearchField.Starts, typConnection.chlHandler)
+            typDebtor.GetDetails(typSupportNote.DebtorID, strDebtorCode, strCompanyName, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
             ' This is the same object as typEmailLogLine, not a copy. Every change below applies
             ' to the caller's line.
@@ -62,7 +62,7 @@ Public Class clsEmail_SupportNote
                     typConnection.chlHandler.MLMsg_Handler("EmailTemplate_39", typSupportNote.ID, {typEmailHeader.EmailAddress})
                     GoTo NextEmailAddress
                 End If
-                typEmailLogLine.AddNewAddress(typEmailHeader.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.ParamID_byParamNum, False))
+                typEmailLogLine.AddNewAddress(typEmailHeader.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.NumField1, False))
 NextEmailAddress:
             Next
         Catch ex As Exception
@@ -136,7 +136,7 @@ NextEmailAddress:
             Dim strCompanyName As String = ""
             Dim typDebtor As New clsDebtor
 
-            typDebtor.GetDetails(typSupportNote.DebtorID, strDebtorCode, strCompanyName, "", "", AdvancedTextBox.eSearchField.Starts, typConnection.chlHandler)
+            typDebtor.GetDetails(typSupportNote.DebtorID, strDebtorCode, strCompanyName, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
             strResult = Replace(strContent, "<<ISSUENO>>", typSupportNote.TxnNo, , , CompareMethod.Text)
             strResult = Replace(strResult, "<<CUSTOMERCODE>>", strDebtorCode, , , CompareMethod.Text)

@@ -36,10 +36,10 @@ Public Class clsEmployee
                   typEmployee.Active = .Item("Active")
                   typEmployee.LastUserID = .Item("LastUserID")
                   ' Any stored value other than YES is loaded as NO.
-                  If .Item("IsCounterStaff") = YesNoType.YES Then
-                     typEmployee.IsCounterStaff = YesNoType.YES
+                  If .Item("IsCounterStaff") = YesNoType.Yes Then
+                     typEmployee.IsCounterStaff = YesNoType.Yes
                   Else
-                     typEmployee.IsCounterStaff = YesNoType.NO
+                     typEmployee.IsCounterStaff = YesNoType.No
                   End If
                   typEmployee.SalesmanID = .Item("SalesmanID")
                   typEmployee.EmployeeTypeID = .Item("EmployeeTypeID")
@@ -637,7 +637,7 @@ Public Class clsEmployee
 
          'GET THE SQL
          '***********
-         If eSearch <> eSearchField.ByID Then
+         If eSearch <> eSearchField.ID Then
             ' TOP 2 is enough to tell a unique match from an ambiguous one without fetching every
             ' match.
             sSQL = sSQL & " SELECT TOP 2 * FROM ("
@@ -652,20 +652,20 @@ Public Class clsEmployee
 
          ' A search by ID has no derived-table wrapper, so it filters on the qualified
          ' [Employee].[ID].
-         If eSearch = eSearchField.ByID Then
+         If eSearch = eSearchField.ID Then
             sSQL = sSQL & " WHERE [Employee].[ID] = " & lID
          Else
             sSQL = sSQL & " ) As [Employee] "
             'Search on the first Search value
             sSQL = sSQL & " WHERE "
             Select Case eSearch
-               Case eSearchField.ByCode
+               Case eSearchField.Code
                   ' The code search matches the incoming ByRef sCode, and the description search
                   ' matches sDescription. Both are compared against the language-resolved columns
                   ' of the derived table.
                   sSQL = sSQL & " EmployeeNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
-               Case eSearchField.ByDescription
+               Case eSearchField.Description
                   sSQL = sSQL & " Name = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
             End Select
          End If

@@ -150,12 +150,12 @@ Public Class clsEmployee_ML
 
             ' An ERROR result is reported and treated as no entry.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.EmptyDataSet.ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     bReturn = False
-                Case DBConnector.EmptyDataSet.NOT_EMPTY_DATASET
+                Case DBConnector.TrueFalseErrorType.False
                     bReturn = True
-                Case DBConnector.EmptyDataSet.EMPTY_DATASET
+                Case DBConnector.TrueFalseErrorType.True
                     bReturn = False
             End Select
 

@@ -113,6 +113,7 @@ Public Enum eTaskWeekendType
 	''' </summary>
 	DoNotRun = 99
 
+	Undefined = -1
 End Enum
 
 Public Enum eThaiTaxCategory
@@ -172,6 +173,9 @@ Public Enum eTraceableWhen
 	InOnly = 1
 	OutOnly = 2
 	InAndOut = 3
+	Despatch = 4
+	MobileScanIn = 5
+	MobileScanOut = 6
 End Enum
 
 Public Enum eTransactionCodeType
@@ -293,6 +297,8 @@ Public Enum eUserUpdateReferenceType
 	FML_QA_PositiveReleaseHeader = 30
 	TMS_QA_AnswersHeader = 40
 	TMS_QA_AnswersLine = 41
+	FML_QC_IntervalCheckpoint = 22
+	ADT_QA_AnswersLine = 51
 End Enum
 
 Public Enum eUserUpdateType
@@ -496,6 +502,10 @@ Public Enum e_ManifestStatus
 	Arrived = 2
 	Completed = 3
 	Runsheet = 4
+	Confirmed = 5
+	Unloaded = 6
+	Closed = 7
+	ForReview = 8
 End Enum
 
 Public Enum e_ManifestType
@@ -507,6 +517,12 @@ Public Enum e_ManifestType
 	SupplyEmptyContainer = 6
 	CollectEmptyContainer = 7
 	ReturnEmptyContainer = 8
+	BackLoad_Order_NB_Delivery = 9
+	Return_ = 10
+	TransferOut = 11
+	TransferIn = 12
+	Depot = 13
+	GoodsIn = 14
 End Enum
 
 Public Enum e_RSLoading
@@ -594,6 +610,11 @@ Public Enum e_TrackingStatus
     CollectEmptyInProgress = 22
     CollectedEmpty = 23
     EmptyInTransit = 24
+    Deleted = 25
+    Loaded = 26
+    Cancelled = 27
+    Default_Status = 0
+    Scan_On_To_Close_Depot = 28
 End Enum
 
 Public Enum e_TriggerAction
@@ -623,6 +644,7 @@ Public Enum enumDWZInputDataSourceType
 End Enum
 
 Public Enum enumDataType
+	NotAssigned = 0
 	''' <summary>
 	''' Brackets are needed because String and Date are Visual Basic keywords.
 	''' </summary>

@@ -15,9 +15,9 @@ Public Class clsEquipProperty
         Try
             Dim teResult As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case teResult
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow picks the row; an index past the last row throws and lands in the Catch
                     ' below.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -288,12 +288,12 @@ Public Class clsEquipProperty
 
             Dim teResult As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case teResult
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     typEquipProperty.ID = dtsDataset.Tables(0).Rows(0).Item("ID")
                     Return True
-                Case DBConnector.TrueFalseErrorType.IsTrue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 

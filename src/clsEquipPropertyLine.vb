@@ -14,9 +14,9 @@ Public Class clsEquipPropertyLine
         Try
             Dim teResult As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case teResult
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typFML_EquipPropertyLine.ID = .Item("ID")
                         typFML_EquipPropertyLine.EquipPropertyID = .Item("EquipPropertyID")

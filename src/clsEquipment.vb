@@ -26,13 +26,13 @@ Public Class clsEquipment
 
             ' An ID lookup ignores Active, so inactive equipment can still be found by ID. Lookup
             ' by code only matches active rows.
-            If eSearch = eSearchField.eSearch_ID Then
+            If eSearch = eSearchField.ID Then
                 sSQL = sSQL & " WHERE [FML_Equipment].[ID] = " & lID
             Else
                 sSQL = sSQL & " WHERE "
 
                 Select Case eSearch
-                    Case eSearchField.eSearch_Code
+                    Case eSearchField.Code
                         sSQL = sSQL & " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 End Select
 
@@ -42,12 +42,12 @@ Public Class clsEquipment
             dts = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dts)
-                Case TrueFalseErrorType.eError
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, vbCritical)
                     Return False
-                Case TrueFalseErrorType.eTrue
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.eFalse
+                Case TrueFalseErrorType.False
                     ' TOP 2 lets a second match be seen. A code that matches two rows is treated
                     ' as not found, and the ByRef values are left unchanged.
                     If dts.Tables(0).Rows.Count > 1 Then
@@ -82,10 +82,10 @@ Public Class clsEquipment
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.eError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 
-                Case TrueFalseErrorType.eFalse
+                Case TrueFalseErrorType.False
                     dtrRow = dtsDataset.Tables(0).Rows(CInt(lRow))
 
                     With typData
@@ -497,9 +497,9 @@ Public Class clsEquipment
             Dim dstData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case TrueFalseErrorType.eError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                Case TrueFalseErrorType.eFalse
+                Case TrueFalseErrorType.False
                     Dim dtAnswerDate As Date = CDate(dstData.Tables(0).Rows(0).Item("AnswerDate"))
                     Dim tsDiff As TimeSpan = Now.Subtract(dtAnswerDate)
                     ' A future AnswerDate gives a negative difference and also falls into this
@@ -548,12 +548,12 @@ Public Class clsEquipment
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsEquipment)
                 ' A query error is reported and then read as "does not exist".
-                Case TrueFalseErrorType.eError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return False
-                Case TrueFalseErrorType.eFalse
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.eTrue
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch excError As Exception

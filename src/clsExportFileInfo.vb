@@ -11,7 +11,7 @@ Public Class clsExportFileInfo
 
         Try
             'Try to Set the Template Data.
-            Dim prmParam As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EXPORT_FILE_INFO", ManageParameters.SearchParam_SortByTypes.eName, clsEmailAndExportTypeVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.sName))
+            Dim prmParam As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EXPORT_FILE_INFO", ManageParameters.SearchParam_SortByTypes.Code, clsEmailAndExportTypeVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.Code))
             ' An ID below 1 means no parameter row exists. Export_Type is then left unset and path
             ' and filename stay empty.
             If prmParam.ID < 1 Then

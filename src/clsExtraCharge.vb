@@ -21,8 +21,8 @@ Public Class clsExtraCharge
             ' DatasetIsEmpty is tri-state. ErrorFound is reported, IsTrue (no rows) leaves the
             ' object at its defaults, and IsFalse fills it from the row.
             Dim chkDatasetIsEmpty As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtrRow.Table.DataSet)
-            If chkDatasetIsEmpty <> TrueFalseErrorType.ErrorFound Then
-                If chkDatasetIsEmpty = TrueFalseErrorType.IsFalse Then
+            If chkDatasetIsEmpty <> TrueFalseErrorType.Error Then
+                If chkDatasetIsEmpty = TrueFalseErrorType.False Then
                     With dtrRow
                         typReturn.ID = CLng(.Item("ID"))
                         typReturn.Code = .Item("Code").ToString()
@@ -518,8 +518,8 @@ Public Class clsExtraCharge
             Dim dtsResult As DataSet = typConnection.dbcConnector.GetDataSet(sSql)
 
             chkDatasetIsEmpty = typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
-            If chkDatasetIsEmpty <> TrueFalseErrorType.ErrorFound Then
-                If chkDatasetIsEmpty = TrueFalseErrorType.IsFalse Then
+            If chkDatasetIsEmpty <> TrueFalseErrorType.Error Then
+                If chkDatasetIsEmpty = TrueFalseErrorType.False Then
                     GetExtraChargeID = CLng(dtsResult.Tables(0).Rows(0).Item("ID"))
                 End If
             Else
@@ -589,11 +589,11 @@ Public Class clsExtraCharge
 
             Dim dtsResult As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
-                Case TrueFalseErrorType.ErrorFound
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     typReturn = Populate_ExtraCharge(dtsResult, typConnection)
-                Case TrueFalseErrorType.IsTrue
+                Case TrueFalseErrorType.True
                     'nothing found
             End Select
         Catch ex As Exception
@@ -641,14 +641,14 @@ Public Class clsExtraCharge
             sSql += " AND ApplyFuelLevy = 1"
             Dim dtsResult As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSql)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
-                Case TrueFalseErrorType.ErrorFound
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     If dtsResult.Tables(0).Rows.Count > 0 Then
                         Return True
                     End If
-                Case TrueFalseErrorType.IsTrue
+                Case TrueFalseErrorType.True
                     'nothing found        
             End Select
 
@@ -680,14 +680,14 @@ Public Class clsExtraCharge
             sSql += " AND ApplyToMinimum = 1"
             Dim dtsResult As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSql)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
-                Case TrueFalseErrorType.ErrorFound
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     If dtsResult.Tables(0).Rows.Count > 0 Then
                         Return True
                     End If
-                Case TrueFalseErrorType.IsTrue
+                Case TrueFalseErrorType.True
                     'nothing found        
             End Select
 
@@ -748,12 +748,12 @@ Public Class clsExtraCharge
             Dim dtsResult As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim chkDatasetIsEmpty As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
             Select Case chkDatasetIsEmpty
-                Case TrueFalseErrorType.ErrorFound
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.IsTrue
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     ' The query asks for TOP 2 so an ambiguous search can be detected. With two or
                     ' more matches this returns False and leaves the ByRef values unchanged.
                     If dtsResult.Tables(0).Rows.Count > 1 Then Return False

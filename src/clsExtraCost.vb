@@ -394,7 +394,7 @@ Public Class clsExtraCost
 			typMgtParams.CentralHandler = chlHandler
 			' The interface supplies only the handler, so a connection is built here for each
 			' call.
-			typConnection = clsCommonFunctions.InitialiseConnectionVar(chlHandler, chlHandler.DatabaseObject, chlHandler.MultiLingualObject, typMgtParams)
+			typConnection = clsCommonFunctions.InitialiseConnectionVar(chlHandler, chlHandler.DatabaseObject, CType(chlHandler.MultiLingualObject, Multilingual.Processor), typMgtParams)
 			' A Code search with an empty code never matches, so it returns False before any SQL
 			' is built.
 			If eSearch = AdvancedTextBox.eSearchField.Code Then

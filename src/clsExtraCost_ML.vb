@@ -126,11 +126,11 @@ Public Class clsExtraCost_ML
 
 			' DatasetIsEmpty has three outcomes. No means a matching row exists.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(rdsData)
-				Case enuYesNo.No
+				Case DBConnector.TrueFalseErrorType.False
 					Return True
-				Case enuYesNo.Yes
+				Case DBConnector.TrueFalseErrorType.True
 					Return False
-				Case enuYesNo.Failure
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Return False
 			End Select

@@ -4,9 +4,9 @@ Public Class clsFMLPositiveReleaseHeader
     Try
       ' An empty dataset is not an error: the new, unfilled object is returned and no handler is
       ' called.
-      Dim eIsEmpty As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-      If eIsEmpty <> TrueFalseErrorType.Boolean_Error Then
-        If eIsEmpty = TrueFalseErrorType.Boolean_False Then
+      Dim eIsEmpty As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
+      If eIsEmpty <> DBConnector.TrueFalseErrorType.Error Then
+        If eIsEmpty = DBConnector.TrueFalseErrorType.False Then
           ' Only the row at lRow is read, which by default is the first; any further rows are
           ' ignored.
           With dtsDataset.Tables(0).Rows(lRow)

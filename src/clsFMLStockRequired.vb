@@ -187,7 +187,7 @@ Public Class clsFMLStockRequired
 
             _typSTKClientPrefs = New clsDefaultValueVar(typConnection, "STOCK_REQUIRED")
 
-            If CLng(Val(_typSTKClientPrefs.GetValue("SOH_REDUCE_BY_GRADED_STOCK", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.System) Then
+            If CLng(Val(_typSTKClientPrefs.GetValue("SOH_REDUCE_BY_GRADED_STOCK", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 _bReduceSOHbyGraded = True
             End If
 
@@ -409,7 +409,7 @@ Public Class clsFMLStockRequired
             'get parameter UOMID...
             drRow.Item("ParamUOMID") = typProd.SOH_UOMID
             '...and the UOMCode
-            drRow.Item("UOMCode") = clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.System, typProd.SOH_UOMID, ManageParameters.ReturnTypes.Code, False, False)
+            drRow.Item("UOMCode") = clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, typProd.SOH_UOMID, ManageParameters.ReturnTypes.Code, False, False)
             ' Shows the two on-order quantities as one combined figure.
             drRow.Item("OnOrderQty") = Mod_GlobalVariables.gcmlFunction.RoundNumber(typProdWH.OnOrderQty + typProdWH.MFGOnOrderQty, 3)
             drRow.Item("FormulaID") = typProd.FormulaID

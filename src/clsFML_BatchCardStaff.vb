@@ -67,9 +67,9 @@ Public Class clsFML_BatchCardStaff
             ' IsEmpty also yields an unfilled instance with ID 0. Only the error result is
             ' reported.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.IsEmpty
+                Case DBConnector.TrueFalseErrorType.True
                     'do nothing - new dataset
-                Case DBConnector.TrueFalseErrorType.NotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     ' CLng throws on DBNull here. The exception is reported, and the partly filled
                     ' instance is returned.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -370,7 +370,7 @@ Public Class clsFML_BatchCardStaff
 
         Try
             'lock is by workcentre, shift start date and shift
-            typRecordLock.RefTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.SEARCH_PARAM_SPECIFIC, CStr(189), ManageParameters.SearchParam_SortByTypes.SEARCH_PARAM_SORTBY_NUM)
+            typRecordLock.RefTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(189), ManageParameters.SearchParam_SortByTypes.ID)
             typRecordLock.ReferenceID = lWorkCentreID
             ' Only the date part is kept, so any time on the shift start day gives the same lock.
             typRecordLock.ReferenceDate = dtShiftStartDate.Date
@@ -409,7 +409,7 @@ Public Class clsFML_BatchCardStaff
             ' shifts for that day. For example, 06:00 and 22:00 on the same day give identical
             ' ticks.
             lReportingDate = dtShiftStartDate.Date.Ticks
-            bRecordIsLocked = clsRecordLock.CheckLock(eRecordLockType.LockType_TimeCard, lReportingDate, False, typConnection, sLockedByUser, "", 0) = DBConnector.TrueFalseErrorType.IsTrue
+            bRecordIsLocked = clsRecordLock.CheckLock(eRecordLockType.LockType_TimeCard, lReportingDate, False, typConnection, sLockedByUser, "", 0) = DBConnector.TrueFalseErrorType.True
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)

@@ -8,9 +8,9 @@ Public Class clsFMS_BankReconciliation
         Dim typFMS_BankReconciliation As New cls_FMS_BankReconciliation
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ERRORVALUE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FALSEVALUE
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow is narrowed to Integer, so values past Integer.MaxValue fail here and
                     ' are reported by the Catch. A row index beyond the table also fails here.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))

@@ -159,7 +159,7 @@ Public Class clsFMS_BankReconciliation_Detail
              ' A null StatementDate leaves the property at whatever a new object holds.
              If Not IsDBNull(.Item("StatementDate")) Then typFMS_BankReconciliation_Detail.StatementDate = CDate(.Item("StatementDate"))
            End With
-         Case DBConnector.TrueFalseErrorType.Err : typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+         Case DBConnector.TrueFalseErrorType.Error : typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
        End Select
      Catch ex As Exception
        typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -201,7 +201,7 @@ Public Class clsFMS_BankReconciliation_Detail
              ReDim Preserve typFMS_BankReconciliation_Detail_arr(typFMS_BankReconciliation_Detail_arr.Length)
              typFMS_BankReconciliation_Detail_arr(typFMS_BankReconciliation_Detail_arr.Length - 1) = Populate_FMS_BankReconciliation_Detail(dtsDataset, typConnection, iCount)
            Next iCount
-         Case DBConnector.TrueFalseErrorType.Err : typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, dbcDatabase.GetErrorException, MsgBoxStyle.Critical)
+         Case DBConnector.TrueFalseErrorType.Error : typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, dbcDatabase.GetErrorException, MsgBoxStyle.Critical)
        End Select
        ' This only clears the local reference to the connector held by typConnection.
        dbcDatabase = Nothing

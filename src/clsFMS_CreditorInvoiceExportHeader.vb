@@ -30,7 +30,7 @@ Public Class clsFMS_CreditorInvoiceExportHeader
             ' Not_Applicable means the emptiness check itself failed. An empty dataset falls
             ' through silently.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Not_Applicable
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
                     ' lRow is narrowed to Integer. The default of 0 reads the first row only.

@@ -16,9 +16,9 @@ Public Class clsFMS_CreditorInvoiceExportLines
         Dim typReturn As New cls_FMS_CreditorInvoiceExportLines
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueState
+                Case DBConnector.TrueFalseErrorType.True
                     ' Do nothing. The cls_FMS_CreditorInvoiceExportLines will be return when the function exits.
-                Case DBConnector.TrueFalseErrorType.FalseState
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the first table is read, and lRow is narrowed to Integer. A row index
                     ' past the end, or a value beyond Integer range, throws. The Catch reports it
                     ' and the unpopulated instance is returned.

@@ -46,7 +46,7 @@ Public Class clsInvoiceFinanceLine
         Dim rowIndex As DataRow
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Non_Empty_DataSet
+                Case DBConnector.TrueFalseErrorType.False
                     rowIndex = dtsDataset.Tables(0).Rows(lRow)
                     typFMS_InvoiceFinanceLine.ID = CLng(rowIndex.Item("ID"))
                     typFMS_InvoiceFinanceLine.HeaderID = CLng(rowIndex.Item("HeaderID"))
@@ -60,9 +60,9 @@ Public Class clsInvoiceFinanceLine
                     ' which lands in the Catch below.
                     If Not IsDBNull(rowIndex.Item("PaymentDate")) Then typFMS_InvoiceFinanceLine.PaymentDate = CDate(rowIndex.Item("PaymentDate"))
 
-                Case DBConnector.TrueFalseErrorType.Empty_DataSet
+                Case DBConnector.TrueFalseErrorType.True
                     'Let it drop through - must return an empty structure
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 

@@ -907,7 +907,7 @@ Public Class clsFMWorkCentre
                         Dim sWarehouseCode As String = ""
 
                         objWarehouse.GetDetails(typFMWorkCentre._WorkCentre.ComponentsWhsID, sWarehouseCode, "", "",
-                                             "", AdvancedTextBox.eSearchField.Search_ID, typConnection.chlHandler)
+                                             "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
                         .Item("CompWHCode") = sWarehouseCode
                     End If
@@ -1063,7 +1063,7 @@ Public Class clsFMWorkCentre
 
             ' Searches other than by ID are wrapped in TOP 2 so the code can tell one match
             ' from several without reading every row.
-            If eSearch <> AdvancedTextBox.eSearchField.Search_ID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " SELECT TOP 2 * FROM ("
             End If
 
@@ -1081,7 +1081,7 @@ Public Class clsFMWorkCentre
             ' translation still come through because of the LEFT JOIN.
             sSQL = sSQL & " AND [MFG_WorkCentre_ML].[LanguageID] = " & chlHandler.Language.CurrentLanguageID & ") " & vbNewLine
 
-            If eSearch = AdvancedTextBox.eSearchField.Search_ID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE [FML_FMWorkCentre].[ID] = " & lID
             Else
                 ' The inner query is aliased so the outer WHERE can use Code and FormulaID
@@ -1090,7 +1090,7 @@ Public Class clsFMWorkCentre
                 sSQL = sSQL & " WHERE "
 
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.Search_Code
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL = sSQL & " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 End Select
 

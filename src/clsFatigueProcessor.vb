@@ -74,8 +74,8 @@ Public Class clsFatigueProcessor
                 ' is not a number, in which case they are read again on the next load.
                 If _lSTDSchemeID = 0 Then
                     ' Get Fatigue Scheme ID's
-                    _lSTDSchemeID = Val(typConnection.prmParameters.GetParamID("FATIGUE_SCHEME", SearchParam_Types.Exact, 1, SearchParam_SortByTypes.None))
-                    _lBFMSchemeID = Val(typConnection.prmParameters.GetParamID("FATIGUE_SCHEME", SearchParam_Types.Exact, 2, SearchParam_SortByTypes.None))
+                    _lSTDSchemeID = Val(typConnection.prmParameters.GetParamID("FATIGUE_SCHEME", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.None))
+                    _lBFMSchemeID = Val(typConnection.prmParameters.GetParamID("FATIGUE_SCHEME", SearchParam_Types.NumField1, 2, SearchParam_SortByTypes.None))
                 End If
 
                 ' The lists are cleared in place. Validation and generation hold references to
@@ -998,7 +998,7 @@ Public Class clsFatigueProcessor
             For iIndex = 0 To dtvTripPlanLines.Count - 1
                 dtvTripPlanLines(iIndex)("CompCompliesFlag") = DBConnector.YesNoType.Yes
                 dtvTripPlanLines(iIndex)("CompliesFlag") = DBConnector.YesNoType.Yes
-                dtvTripPlanLines(iIndex)("ComplyDesc") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.Text)
+                dtvTripPlanLines(iIndex)("ComplyDesc") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.Description)
                 dtvTripPlanLines(iIndex)("ReasonID") = 0
                 dtvTripPlanLines(iIndex)("ReasonDesc") = ""
                 dtvTripPlanLines(iIndex)("RuleID") = 0
@@ -1370,7 +1370,7 @@ Public Class clsFatigueProcessor
     ''' <param name="typConnection">Database connection.</param>
     ''' <remarks></remarks>
     Public Sub GenerateTripPlan(ByVal dteTripStartDate As Date, ByVal lDriverID As Long, ByVal bIsCasual As Boolean, ByVal decTripLength As Decimal, _
-                                    ByVal eScheme As ICS_Enums.eFatigueScheme, ByVal sFromDepot As String, ByVal sDestDepot As String, ByVal lTimeZoneID As Long, _
+                                    ByVal eScheme As eFatigueScheme, ByVal sFromDepot As String, ByVal sDestDepot As String, ByVal lTimeZoneID As Long, _
                                     ByVal lDriverTimeZoneID As Long, ByVal lTripPlanID As Long, ByVal typConnection As clsConnectionVars)
 
         ' Company rules replace the industry rules when any exist for the scheme. Industry rules
@@ -1394,7 +1394,7 @@ Public Class clsFatigueProcessor
             _bLongBreachAtStart = False
 
             'Get relevant rules.
-            If eScheme = ICS_Enums.eFatigueScheme.STD Then
+            If eScheme = eFatigueScheme.STD Then
                 lstRules = _lstCompanySTDRules
                 If lstRules.Count = 0 Then lstRules = _lstStdFatigueRules
             Else
@@ -2574,7 +2574,7 @@ EndFunction:
             sSQL &= " INNER JOIN TMS_TripPlanEstLine ON TMS_TripPlanEstLine.TripPlanID = TMS_TripPlan.ID " & vbNewLine
             sSQL &= " WHERE TMS_TripPlan.DriverID = " & lDriverID & vbNewLine
             'Don't include trip plan for this pass in lines
-            sSQL &= " AND TMS_TripPlan.StatusID <> " & clsTripPlanStatusVar.GetValue(eTripPlanStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.Number)
+            sSQL &= " AND TMS_TripPlan.StatusID <> " & clsTripPlanStatusVar.GetValue(eTripPlanStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID)
             sSQL &= " AND TMS_TripPlan.ID <> " & lExceptTripID
             sSQL &= " AND (" & vbNewLine
             For iInd = 0 To lstDates.Count - 1
@@ -2971,15 +2971,15 @@ EndFunction:
             Dim drwNewRow As DataRow = dtvTripPlan.Table.NewRow
             drwNewRow("LineTime") = dteTime
             drwNewRow("Location") = sLocation
-            drwNewRow("BreakTypeID") = Val(clsTripPlanBreakTypeVar.GetValue(eBreakType, typConnection, ReturnTypes.Number))
+            drwNewRow("BreakTypeID") = Val(clsTripPlanBreakTypeVar.GetValue(eBreakType, typConnection, ReturnTypes.ID))
             drwNewRow("BreakLength") = decBreakLength
             drwNewRow("CompliesFlag") = DBConnector.YesNoType.Yes
             drwNewRow("CompCompliesFlag") = DBConnector.YesNoType.Yes
-            drwNewRow("BreakTypeDesc") = clsTripPlanBreakTypeVar.GetValue(eBreakType, typConnection, ReturnTypes.Text)
+            drwNewRow("BreakTypeDesc") = clsTripPlanBreakTypeVar.GetValue(eBreakType, typConnection, ReturnTypes.Description)
             drwNewRow("EndRestTime") = dteTime.AddHours(decBreakLength)
             drwNewRow("DispLineDate") = dteTime
             drwNewRow("DispLineTime") = dteTime
-            drwNewRow("ComplyDesc") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.Text)
+            drwNewRow("ComplyDesc") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID)
             drwNewRow("ReasonDesc") = ""
             dtvTripPlan.Table.Rows.Add(drwNewRow)
             dtvTripPlan.Table.AcceptChanges()

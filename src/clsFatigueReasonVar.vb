@@ -36,7 +36,7 @@ Public Class clsFatigueReasonVar
     ''' <remarks></remarks>
     Public Shared Function GetValue(ByVal eBreakType As eFatigueReason,
                                     ByVal typConnection As clsConnectionVars,
-                                    Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Text) As String
+                                    Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
         Dim strReturn As String = ""
 
         Try
@@ -55,8 +55,8 @@ Public Class clsFatigueReasonVar
             _dtvView.RowFilter = "NumField1 = " & eBreakType
 
             If _dtvView.Count > 0 Then
-                ' The enum member name is the column read, so ReturnTypes.Text reads column
-                ' "Text".
+                ' The enum member name is the column read, so ReturnTypes.Description reads column
+                ' "Description".
                 strReturn = _dtvView.Item(0)(eField.ToString)
 
             End If

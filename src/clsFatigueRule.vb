@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports CentralHandlerLibrary.CentralHandlerLibrary
 
 ''' <summary>
@@ -24,7 +24,7 @@ Public Class clsFatigueRule
             ' An empty dataset falls through both cases, so the caller gets a new unpopulated
             ' object. An error reports the exception stored by the connector.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Err : typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                Case TrueFalseErrorType.Error : typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     ' A row index past the last row throws and is caught below. Fields are set in
                     ' order, so a failure partway leaves the earlier fields filled and the later

@@ -10,9 +10,9 @@ Public Class clsFatigueSetup
             ' Only a non-empty dataset is read. The empty case falls through and keeps the
             ' defaults.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ERROR_CONDITION
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.NOERROR_CONDITION_FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     ' A row index past the end, or over the Int32 range, throws here. The catch
                     ' below handles it and the defaults are returned.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))

@@ -147,11 +147,11 @@ Public Class clsFleet
                 ' it. DoesntExist is the no-row case, and Failure means the query itself failed.
                 ' The other methods in this class read the cases the same way.
                 Select Case .DatasetIsEmpty(dstData)
-                    Case TrueFalseErrorType.Empty
+                    Case TrueFalseErrorType.False
                         sFleetNo = dstData.Tables(0).Rows(0)("FleetNo").ToString
-                    Case TrueFalseErrorType.Failure
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException(), vbCritical)
-                    Case TrueFalseErrorType.DoesntExist
+                    Case TrueFalseErrorType.True
                         sFleetNo = ""
                 End Select
             End With
@@ -261,13 +261,13 @@ Public Class clsFleet
             sSQL &= "AND [Fleet].[ID] <> " & lExceptID
             dstData = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException(), vbCritical)
                     Return True
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.DoesntExist
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -380,9 +380,9 @@ Public Class clsFleet
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.False
                     For Each dtrRow As DataRow In dtsDataset.Tables(0).Rows
                         Dim typFleet As New cls_Fleet
                         With typFleet
@@ -1225,13 +1225,13 @@ Public Class clsFleet
             dstData = chlHandler.DatabaseObject.GetDataSet(sSQL)
             With chlHandler.DatabaseObject
                 Select Case .DatasetIsEmpty(dstData)
-                    Case TrueFalseErrorType.Failure
+                    Case TrueFalseErrorType.Error
                         chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name,
                                                .GetErrorException(), vbCritical)
                         Return False
-                    Case TrueFalseErrorType.DoesntExist
+                    Case TrueFalseErrorType.True
                         Return False
-                    Case TrueFalseErrorType.Empty
+                    Case TrueFalseErrorType.False
                         ' More than one row means the code or registration is ambiguous, so
                         ' nothing is returned to the caller.
                         If dstData.Tables(0).Rows.Count > 1 Then

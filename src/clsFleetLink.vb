@@ -20,8 +20,8 @@ Public Class clsFleetLink : Implements AdvancedTextBox.iGetDetails
 			error_Renamed = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 			' DatasetIsEmpty has three results: ErrorType, True_Renamed for an empty dataset, and
 			' False_Renamed when rows exist.
-			If error_Renamed <> TrueFalseErrorType.ErrorType Then
-				If error_Renamed = TrueFalseErrorType.False_Renamed Then
+			If error_Renamed <> TrueFalseErrorType.Error Then
+				If error_Renamed = TrueFalseErrorType.False Then
 					With dtsDataset.Tables(0).Rows(CInt(lRow))
 						typFleetLink.ID = CLng(.Item("ID"))
 						typFleetLink.Code = .Item("Code").ToString
@@ -267,9 +267,9 @@ Public Class clsFleetLink : Implements AdvancedTextBox.iGetDetails
 			Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-				Case TrueFalseErrorType.ErrorType
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-				Case TrueFalseErrorType.False_Renamed
+				Case TrueFalseErrorType.False
 					sFleetNumbers = dsData.Tables(0).Rows(0).Item("FleetNumbers").ToString
 				Case Else
 			End Select
@@ -294,9 +294,9 @@ Public Class clsFleetLink : Implements AdvancedTextBox.iGetDetails
 			Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-				Case TrueFalseErrorType.ErrorType
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-				Case TrueFalseErrorType.False_Renamed
+				Case TrueFalseErrorType.False
 					' SUM gives NULL when the link has no lines, and this returns 0 in that case.
 					If Not IsDBNull(dsData.Tables(0).Rows(0).Item("WeightCapacity")) Then
 						lWeightCapacity = CLng(dsData.Tables(0).Rows(0).Item("WeightCapacity"))
@@ -319,12 +319,12 @@ Public Class clsFleetLink : Implements AdvancedTextBox.iGetDetails
 			sSQL = GetSQL_FleetLink(" WHERE Code = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND ID <> " & lExistID, typConnection)
 			Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-				Case TrueFalseErrorType.ErrorType
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Return True
-				Case TrueFalseErrorType.False_Renamed
+				Case TrueFalseErrorType.False
 					Return True
-				Case TrueFalseErrorType.True_Renamed
+				Case TrueFalseErrorType.True
 					Return False
 			End Select
 		Catch ex As Exception
@@ -342,10 +342,10 @@ Public Class clsFleetLink : Implements AdvancedTextBox.iGetDetails
 			sSQL = " SELECT COUNT(ID) AS NumManifests FROM TMS_Manifest WHERE FleetID = " & lFleetLinkID
 			Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-				Case TrueFalseErrorType.ErrorType
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Return True
-				Case TrueFalseErrorType.False_Renamed
+				Case TrueFalseErrorType.False
 					If IsDBNull(dsData.Tables(0).Rows(0).Item("NumManifests")) Then
 						Return False
 					ElseIf dsData.Tables(0).Rows(0).Item("NumManifests") > 0 Then
@@ -353,7 +353,7 @@ Public Class clsFleetLink : Implements AdvancedTextBox.iGetDetails
 					Else
 						Return False
 					End If
-				Case TrueFalseErrorType.True_Renamed
+				Case TrueFalseErrorType.True
 					Return False
 			End Select
 		Catch ex As Exception
@@ -374,7 +374,7 @@ Public Class clsFleetLink : Implements AdvancedTextBox.iGetDetails
 			Dim sSQL As String = ""
 
 			sSQL &= " SELECT "
-			If eSearch <> AdvancedTextBox.eSearchField.FULLTABLE_ID Then
+			If eSearch <> AdvancedTextBox.eSearchField.ID Then
 				' Two rows are enough to tell a single match from an ambiguous one. An ID search
 				' needs no limit.
 				sSQL &= " TOP 2 "
@@ -384,27 +384,27 @@ Public Class clsFleetLink : Implements AdvancedTextBox.iGetDetails
 			sSQL &= "  dbo.ConCatFleetLink([FleetLink].[ID]) AS FleetNos "
 			sSQL &= " FROM [FleetLink] "
 
-			If eSearch = AdvancedTextBox.eSearchField.FULLTABLE_ID Then
+			If eSearch = AdvancedTextBox.eSearchField.ID Then
 				sSQL &= " WHERE [FleetLink].[ID] = " & lID
 			Else
 				' Search fields other than Code and Name add no WHERE clause, so they match the
 				' whole table under TOP 2.
 				Select Case eSearch
-					Case AdvancedTextBox.eSearchField.FULLTABLE_Code
+					Case AdvancedTextBox.eSearchField.Code
 						sSQL &= " WHERE Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-					Case AdvancedTextBox.eSearchField.FULLTABLE_Name
+					Case AdvancedTextBox.eSearchField.Description
 						sSQL &= " WHERE FleetLink.ID = 0 "
 				End Select
 			End If
 
 			Dim dsData As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 			Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dsData)
-				Case DBConnector.TrueFalseErrorType.ErrorType
+				Case DBConnector.TrueFalseErrorType.Error
 					chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
 					Return False
-				Case DBConnector.TrueFalseErrorType.True_Renamed
+				Case DBConnector.TrueFalseErrorType.True
 					Return False
-				Case DBConnector.TrueFalseErrorType.False_Renamed
+				Case DBConnector.TrueFalseErrorType.False
 					' With more than one match, nothing is assigned, so an ambiguous code never
 					' resolves to an arbitrary row.
 					If dsData.Tables(0).Rows.Count > 1 Then

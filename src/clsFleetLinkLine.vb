@@ -24,7 +24,7 @@ Public Class clsFleetLinkLine
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccurred 'if an error occurred
+                Case TrueFalseErrorType.Error 'if an error occurred
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
@@ -360,7 +360,7 @@ Public Class clsFleetLinkLine
 
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = TrueFalseErrorType.ErrorOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = TrueFalseErrorType.Error Then
                 ' Display a message to the user.
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                      typConnection.dbcConnector.GetErrorException, _
@@ -393,7 +393,7 @@ Public Class clsFleetLinkLine
 
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = TrueFalseErrorType.ErrorOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = TrueFalseErrorType.Error Then
                 ' On a read error the link gets an empty line array, and the method returns
                 ' without calling the error handler here.
                 ReDim typFleetLink.FleetLinkLines(-1)

@@ -28,8 +28,8 @@ Public Class clsForecastExchangeRate
             eError = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             ' False_Type means the dataset has rows. True_Type (empty) leaves the defaults without
             ' reporting anything.
-            If Not eError = DBConnector.TrueFalseErrorType.Error_Occured Then
-                If eError = DBConnector.TrueFalseErrorType.False_Type Then
+            If Not eError = DBConnector.TrueFalseErrorType.Error Then
+                If eError = DBConnector.TrueFalseErrorType.False Then
                     typDataRow = dtsDataset.Tables(0).Rows(iRow)
 
                     'Load the cls_FMS_ForecastExchangeRate class with values
@@ -329,11 +329,11 @@ Public Class clsForecastExchangeRate
             Dim dtsRates As DataSet
             dtsRates = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsRates)
-                Case DBConnector.TrueFalseErrorType.Error_Occured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 ' No rate found leaves decReturn at 0 and reports nothing.
-                Case DBConnector.TrueFalseErrorType.True_Type
-                Case DBConnector.TrueFalseErrorType.False_Type
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     decReturn = CDec(dtsRates.Tables(0).Rows(0)("ExchangeRate"))
             End Select
         Catch ex As Exception

@@ -68,7 +68,7 @@ Public Class clsFormat
         Try
             ' Val reads only the leading number of the returned ID, so an empty or non-numeric
             ' result gives 0, and the default format is used.
-            Dim lID As Long = CLng(Val(typConnection.prmParameters.GetParamID("PRINTING_FORMATS", ManageParameters.SearchParam_Types.ptDetail, sParamCode, ManageParameters.SearchParam_SortByTypes.sbdDetail)))
+            Dim lID As Long = CLng(Val(typConnection.prmParameters.GetParamID("PRINTING_FORMATS", ManageParameters.SearchParam_Types.Code, sParamCode, ManageParameters.SearchParam_SortByTypes.ID)))
             If lID > 0 Then
                 sFormat = GetValue(lID, typConnection)
             End If
@@ -96,7 +96,7 @@ Public Class clsFormat
         ' This works the same way as FormatNumericValue; only the default differs.
         Dim sFormat As String = ""
         Try
-            Dim lID As Long = CLng(Val(typConnection.prmParameters.GetParamID("PRINTING_FORMATS", ManageParameters.SearchParam_Types.ptDetail, sParamCode, ManageParameters.SearchParam_SortByTypes.sbdDetail)))
+            Dim lID As Long = CLng(Val(typConnection.prmParameters.GetParamID("PRINTING_FORMATS", ManageParameters.SearchParam_Types.Code, sParamCode, ManageParameters.SearchParam_SortByTypes.ID)))
             If lID > 0 Then
                 sFormat = GetValue(lID, typConnection)
             End If
@@ -163,7 +163,7 @@ Public Class clsFormat
             Dim sSQL As String = "Select * from FormatType "
             Dim dstTemp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim typResult As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dstTemp)
-            If typResult <> DBConnector.TrueFalseErrorType.Error_Occured Then
+            If typResult <> DBConnector.TrueFalseErrorType.Error Then
                 If typResult = DBConnector.TrueFalseErrorType.False Then
                     With dstTemp.Tables(0)
                         For lLoop As Integer = 0 To .Rows.Count - 1

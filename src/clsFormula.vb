@@ -24,7 +24,7 @@ Public Class clsFormula
         Try
             Dim tfrFound As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case tfrFound
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0)
                         Dim drwFormula As DataRow = .Rows(CInt(lRow))
                         typFormulaList.ID = CType(drwFormula("ID"), Long)
@@ -46,7 +46,7 @@ Public Class clsFormula
                         typFormulaList.IsPrototypeFlag = CType(drwFormula("IsPrototypeFlag"), DBConnector.YesNoType)
                         typFormulaList.ReProcessingFlag = CType(drwFormula("ReProcessingFlag"), DBConnector.YesNoType)
                     End With
-                Case DBConnector.TrueFalseErrorType.Failure
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                 Case Else
             End Select
@@ -178,22 +178,22 @@ Public Class clsFormula
             Dim newFormulaHistory As New cls_FML_FormulaHistory
             ' NPD #
             If typFML_Formula._ClearPrototypeFlag Then
-                typFML_Formula.IsPrototypeFlag = CType(DBConnector.YesNoType.NO, DBConnector.YesNoType)
+                typFML_Formula.IsPrototypeFlag = CType(DBConnector.YesNoType.No, DBConnector.YesNoType)
             End If
 
             ' A default formula may not be made inactive while another active version of the same
             ' code exists. The message is shown and nothing is saved.
-            If typFML_Formula.DefaultEntry = 1 And typFML_Formula.Active = DBConnector.YesNoType.NO Then
+            If typFML_Formula.DefaultEntry = 1 And typFML_Formula.Active = DBConnector.YesNoType.No Then
                 strSQL = "SELECT TOP 1 ID FROM FML_Formula WHERE Code = "
                 strSQL = strSQL & typConnection.dbcConnector.Str2SQL(typFML_Formula.Code)
-                strSQL = strSQL & " AND Active = " & DBConnector.YesNoType.YES
+                strSQL = strSQL & " AND Active = " & DBConnector.YesNoType.Yes
                 strSQL = strSQL & " AND ID <> " & typFML_Formula.ID
                 dtsFormula = typConnection.dbcConnector.GetDataSet(strSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFormula)
-                    Case DBConnector.TrueFalseErrorType.Success
+                    Case DBConnector.TrueFalseErrorType.False
                         typConnection.chlHandler.MLMsg_Handler("clsFormula_1", MsgBoxStyle.Exclamation)
                         Return False
-                    Case DBConnector.TrueFalseErrorType.Failure
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
                 End Select
@@ -285,7 +285,7 @@ Public Class clsFormula
     Public Shared Function ClearPrototypeFlag(ByVal typFormula As cls_FML_Formula, ByVal typConnection As clsConnectionVars) As Boolean
         Try
             Dim strSQL As String = ""
-            Dim lPrototypeFlag As Long = CType(DBConnector.YesNoType.NO, Long)
+            Dim lPrototypeFlag As Long = CType(DBConnector.YesNoType.No, Long)
 
             Dim typOldFormula As cls_FML_Formula = GetFML_Formula(typFormula.ID, typConnection)
 
@@ -583,17 +583,17 @@ Public Class clsFormula
             If bCheckExistProcedure Then
                 ' NPD Prototypes
                 strSQL = "SELECT ID, IssueNo FROM FML_Procedure WHERE FormulaID = " & typReturn.ID
-                strSQL = strSQL & " AND FML_Procedure.Active = " & DBConnector.YesNoType.YES
-                strSQL = strSQL & " AND FML_Procedure.DefaultEntry = " & DBConnector.YesNoType.YES
+                strSQL = strSQL & " AND FML_Procedure.Active = " & DBConnector.YesNoType.Yes
+                strSQL = strSQL & " AND FML_Procedure.DefaultEntry = " & DBConnector.YesNoType.Yes
                 ' End of NPD Prototypes
                 dtsFormula = typConnection.dbcConnector.GetDataSet(strSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFormula)
-                    Case DBConnector.TrueFalseErrorType.Success
+                    Case DBConnector.TrueFalseErrorType.False
                         typReturn._IncludedInProcedure = True
                         typReturn._ExistProcedureID = CType(dtsFormula.Tables(0).Rows(0).Item("ID"), Long)
                         typReturn._OriginalID = typReturn.ID
                         typReturn._OriginalVersion = typReturn.Version
-                    Case DBConnector.TrueFalseErrorType.Failure
+                    Case DBConnector.TrueFalseErrorType.Error
                         ' On a query failure the caller gets a blank formula, not a half-filled
                         ' one.
                         typReturn = New cls_FML_Formula
@@ -606,29 +606,29 @@ Public Class clsFormula
                         strSQL = "SELECT TOP 1 FML_FormulaLine.FormulaID "
                         strSQL = strSQL & " FROM FML_FormulaLine "
                         strSQL = strSQL & " INNER JOIN FML_Procedure ON FML_Procedure.FormulaID = FML_FormulaLine.FormulaID "
-                        strSQL = strSQL & " WHERE FML_Procedure.Active = " & DBConnector.YesNoType.YES
+                        strSQL = strSQL & " WHERE FML_Procedure.Active = " & DBConnector.YesNoType.Yes
                         strSQL = strSQL & " AND FML_FormulaLine.OtherFormulaID = " & typReturn.ID
                         dtsFormula = typConnection.dbcConnector.GetDataSet(strSQL)
                         Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFormula)
-                            Case DBConnector.TrueFalseErrorType.Success
+                            Case DBConnector.TrueFalseErrorType.False
                                 typReturn._IncludedInProcedure = True
-                            Case DBConnector.TrueFalseErrorType.Failure
+                            Case DBConnector.TrueFalseErrorType.Error
                                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                             Case Else
                         End Select
                 End Select
                 ' For prototypes, any batch card whose status differs from the BATCH_CARD_STATUS
                 ' parameter marks the formula as used in a batch card.
-                If typReturn.IsPrototypeFlag = DBConnector.YesNoType.YES Then
+                If typReturn.IsPrototypeFlag = DBConnector.YesNoType.Yes Then
                     ' TTP 11014
                     strSQL = "SELECT TOP 1 ID FROM FML_BatchCard WHERE FormulaID = " & typReturn.ID
-                    strSQL = strSQL & " AND StatusID <> " & clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", -1, ManageParameters.ReturnTypes.Enum_Long, False)
+                    strSQL = strSQL & " AND StatusID <> " & clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", -1, ManageParameters.ReturnTypes.NumField1, False)
                     dtsFormula = typConnection.dbcConnector.GetDataSet(strSQL)
 
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFormula)
-                        Case DBConnector.TrueFalseErrorType.Success
+                        Case DBConnector.TrueFalseErrorType.False
                             typReturn._IncludedInBatchCard = True
-                        Case DBConnector.TrueFalseErrorType.Failure
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                         Case Else
                     End Select
@@ -640,12 +640,12 @@ Public Class clsFormula
                 ' expressions, so the ByRef changes are thrown away.
                 typReturn.FormulaLines = GetFormulaData(typReturn.ID, 1, Now.Ticks, typConnection, 1, , , bGetCountryOfOrigin)
                 strSQL = "SELECT ProductID FROM FML_FormulaProduct WHERE FormulaID = " & typReturn.ID
-                strSQL = strSQL & " AND IsDefault = " & DBConnector.YesNoType.YES
+                strSQL = strSQL & " AND IsDefault = " & DBConnector.YesNoType.Yes
                 dtsFormula = typConnection.dbcConnector.GetDataSet(strSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFormula)
-                    Case DBConnector.TrueFalseErrorType.Success
+                    Case DBConnector.TrueFalseErrorType.False
                         typReturn._DefaultProductID = CType(dtsFormula.Tables(0).Rows(0).Item("ProductID"), Long)
-                    Case DBConnector.TrueFalseErrorType.Failure
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                     Case Else
                 End Select
@@ -695,7 +695,7 @@ Public Class clsFormula
             ' _sPackaging is a shared cache that is filled on first use. It names the packaging
             ' heading lines and nodes.
             If _sPackaging = "" Then
-                _sPackaging = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCHPARAM_TEXT_EQUAL, "Packaging", ManageParameters.SearchParam_SortByTypes.SEARCHPARAM_SORTBY_ORDERNO)
+                _sPackaging = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Packaging", ManageParameters.SearchParam_SortByTypes.Description)
             End If
 
             ' iLoopCntr goes up before each nested call and down after it, so it counts nesting
@@ -778,18 +778,18 @@ Public Class clsFormula
                             ' ParentProductID, so they stay with the finished product the pack
                             ' belongs to.
                             If typFormLine._IsParentPrePack = True Or typFormLine._IsParentPackaging = True _
-                                    Or ((typFormLine.IsPackaging = DBConnector.YesNoType.YES _
-                                    Or typFormLine.IsPrePack = DBConnector.YesNoType.YES) _
+                                    Or ((typFormLine.IsPackaging = DBConnector.YesNoType.Yes _
+                                    Or typFormLine.IsPrePack = DBConnector.YesNoType.Yes) _
                                     And typFormLine._IsAddedFormula = False) Then
 
-                                If typFormLine._IsParentPackaging = True Or typFormLine.IsPackaging = DBConnector.YesNoType.YES Then
+                                If typFormLine._IsParentPackaging = True Or typFormLine.IsPackaging = DBConnector.YesNoType.Yes Then
                                     typFormulaLine._IsParentPackaging = True
                                 End If
-                                If typFormLine._IsParentPrePack = True Or typFormLine.IsPrePack = DBConnector.YesNoType.YES Then
+                                If typFormLine._IsParentPrePack = True Or typFormLine.IsPrePack = DBConnector.YesNoType.Yes Then
                                     typFormulaLine._IsParentPrePack = True
                                 End If
 
-                                If typFormulaLine.IsPrePack = DBConnector.YesNoType.NO And typFormulaLine.IsPackaging = DBConnector.YesNoType.NO Then
+                                If typFormulaLine.IsPrePack = DBConnector.YesNoType.No And typFormulaLine.IsPackaging = DBConnector.YesNoType.No Then
                                     typFormulaLine.ParentProductID = typFormLine.ParentProductID
                                 End If
                             End If
@@ -811,7 +811,7 @@ Public Class clsFormula
                                     ' quantity. The multiplier is stored so a later rescale can
                                     ' divide it back out.
                                     typFormulaLine.Quantity = (typFormulaLine.Quantity / typFormulaLine._ParentMultiplyer) * decParentMultiply
-                                ElseIf typFormulaLine.IsPackaging = DBConnector.YesNoType.YES OrElse typFormulaLine.IsPrePack = DBConnector.YesNoType.YES _
+                                ElseIf typFormulaLine.IsPackaging = DBConnector.YesNoType.Yes OrElse typFormulaLine.IsPrePack = DBConnector.YesNoType.Yes _
                                 Then
                                     typFormulaLine.Quantity = typFormulaLine.Quantity * decParentMultiplyStockOnHand
                                 Else
@@ -832,7 +832,7 @@ Public Class clsFormula
                             ' Only non-pack lines, or pack lines for the same product as the
                             ' current parent line, go into the result. Other pack lines are
                             ' dropped.
-                            If (typFormulaLine.IsPackaging = DBConnector.YesNoType.NO And typFormulaLine.IsPrePack = DBConnector.YesNoType.NO) _
+                            If (typFormulaLine.IsPackaging = DBConnector.YesNoType.No And typFormulaLine.IsPrePack = DBConnector.YesNoType.No) _
                                 Or (typFormulaLine.ParentProductID = typFormLine.ProductID) Then
 
                                 ' One heading is made per call of this function. Every later added
@@ -841,18 +841,18 @@ Public Class clsFormula
                                 ' that line and keeps it 0 or below.
                                 If typAddedParent Is Nothing And typFormulaLine.ParentID = 0 Then
                                     typAddedParent = New cls_FML_FormulaLine
-                                    typAddedParent.MixHeading = CType(DBConnector.YesNoType.YES, Long)
+                                    typAddedParent.MixHeading = CType(DBConnector.YesNoType.Yes, Long)
                                     typAddedParent.MixName = _sPackaging
                                     typAddedParent.ID = typFormLine.ID * -1
                                     typAddedParent.ParentID = typFormLine.ID
                                     typAddedParent._IsAddedFormula = True
                                     typAddedParent.FormulaID = typFormulaLine.FormulaID
-                                    If (typFormLine.IsPrePack = DBConnector.YesNoType.YES Or (typFormLine.IsPackaging = DBConnector.YesNoType.YES And typFormLine._IsAddedFormula = False)) _
+                                    If (typFormLine.IsPrePack = DBConnector.YesNoType.Yes Or (typFormLine.IsPackaging = DBConnector.YesNoType.Yes And typFormLine._IsAddedFormula = False)) _
                                             Or (typFormLine._IsParentPrePack = True Or typFormLine._IsParentPackaging = True) Then
-                                        If typFormLine.IsPrePack = DBConnector.YesNoType.YES Or typFormLine._IsParentPrePack = True Then
+                                        If typFormLine.IsPrePack = DBConnector.YesNoType.Yes Or typFormLine._IsParentPrePack = True Then
                                             typAddedParent._IsParentPrePack = True
                                         End If
-                                        If typFormLine.IsPackaging = DBConnector.YesNoType.YES Or typFormLine._IsParentPackaging = True Then
+                                        If typFormLine.IsPackaging = DBConnector.YesNoType.Yes Or typFormLine._IsParentPackaging = True Then
                                             typAddedParent._IsParentPackaging = True
                                         End If
                                         typAddedParent.ParentProductID = typFormLine.ParentProductID
@@ -893,18 +893,18 @@ Public Class clsFormula
             strSQL = "SELECT BaseQty, UOMID, Version, ReProcessingFlag FROM FML_Formula WHERE ID = " & lFormulaID
             dtsTmp = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTmp)
-                Case DBConnector.TrueFalseErrorType.Failure
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     typDataRow = dtsTmp.Tables(0).Rows(0)
                     decQuantity = CType(typDataRow.Item("BaseQty"), Decimal)
                     lFormulaUOMID = CType(typDataRow.Item("UOMID"), Long)
                     iVersion = CType(typDataRow.Item("Version"), Integer)
-                    bIsReProcessing = typDataRow.Item("ReProcessingFlag") = DBConnector.YesNoType.YES
+                    bIsReProcessing = typDataRow.Item("ReProcessingFlag") = DBConnector.YesNoType.Yes
                     typDataRow = Nothing
                     Return True
-                Case DBConnector.TrueFalseErrorType.NoDataFound
+                Case DBConnector.TrueFalseErrorType.True
                     typConnection.chlHandler.MLMsg_Handler("clsFormula_3", MsgBoxStyle.Exclamation, {lFormulaID})
                     Return False
             End Select
@@ -925,9 +925,9 @@ Public Class clsFormula
 
             dtsTmp = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTmp)
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     Return CType(dtsTmp.Tables(0).Rows(0).Item("Version"), Integer)
-                Case DBConnector.TrueFalseErrorType.Failure
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return 0
                 Case Else
@@ -956,15 +956,15 @@ Public Class clsFormula
             Dim lTargetUOMID As Long = -1
             Dim typProdUOM, typTargetUOM As cls_ProdAltUOM
 
-            If typProcess.MixHeading = DBConnector.YesNoType.YES OrElse typProcess.TopLevel = 1 Then
+            If typProcess.MixHeading = DBConnector.YesNoType.Yes OrElse typProcess.TopLevel = 1 Then
                 sReturn = typProcess.MixName
             Else
                 Select Case eDisplay
-                    Case AdvancedTextBox.DisplayMode.Code
+                    Case AdvancedTextBox.DisplayMode.CodeOnly
                         sReturn = typProcess._ProductCode
-                    Case AdvancedTextBox.DisplayMode.Description
+                    Case AdvancedTextBox.DisplayMode.DescriptionOnly
                         sReturn = typProcess._ProductDesc
-                    Case AdvancedTextBox.DisplayMode.Both
+                    Case AdvancedTextBox.DisplayMode.CodeAndDescription
                         sReturn = "[" & typProcess._ProductCode & "] " & typProcess._ProductDesc
                 End Select
 
@@ -979,7 +979,7 @@ Public Class clsFormula
 
                 ' Packaging and pre-pack lines always show their own quantity and UOM, rounded to
                 ' 3 places.
-                If typProcess.IsPackaging = DBConnector.YesNoType.YES OrElse typProcess.IsPrePack = DBConnector.YesNoType.YES Then
+                If typProcess.IsPackaging = DBConnector.YesNoType.Yes OrElse typProcess.IsPrePack = DBConnector.YesNoType.Yes Then
                     sReturn = sReturn & "  (" & CDbl(gcmlFunction.RoundNumber(typProcess.Quantity, 3))
                     sReturn = sReturn & " " & typProcess._UOMCode & ")"
                 Else
@@ -1021,10 +1021,10 @@ Public Class clsFormula
             ' colour. In VB And binds tighter than Or, so the consumable check only limits the
             ' IsPackaging branch, and a line with _IsParentPackaging is green even when it is a
             ' consumable.
-            If typProcess._IsParentPackaging = True Or (typProcess.IsPackaging = DBConnector.YesNoType.YES And typProcess._IsAddedFormula = False) _
+            If typProcess._IsParentPackaging = True Or (typProcess.IsPackaging = DBConnector.YesNoType.Yes And typProcess._IsAddedFormula = False) _
                     And Not typProcess._IsConsumable Then
                 ndeNode.ForeColor = Color.Green
-            ElseIf typProcess._IsParentPrePack = True Or (typProcess.IsPrePack = DBConnector.YesNoType.YES And typProcess._IsAddedFormula = False) Then
+            ElseIf typProcess._IsParentPrePack = True Or (typProcess.IsPrePack = DBConnector.YesNoType.Yes And typProcess._IsAddedFormula = False) Then
                 ndeNode.ForeColor = Color.Blue
             ElseIf typProcess.OtherFormulaID > 0 Or typProcess._IsAddedFormula Then
                 ndeNode.ForeColor = Color.Red
@@ -1076,12 +1076,12 @@ Public Class clsFormula
             sSQL = " SELECT Active FROM FML_Formula WHERE ID = " & lFormulaID
             dtsTmp = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTmp)
-                Case DBConnector.TrueFalseErrorType.Success
-                    If dtsTmp.Tables(0).Rows(0).Item("Active") = DBConnector.YesNoType.NO Then
+                Case DBConnector.TrueFalseErrorType.False
+                    If dtsTmp.Tables(0).Rows(0).Item("Active") = DBConnector.YesNoType.No Then
                         typConnection.chlHandler.MLMsg_Handler("clsFormula_2", MsgBoxStyle.Exclamation)
                         Return False
                     End If
-                Case DBConnector.TrueFalseErrorType.Failure
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
             End Select
@@ -1112,21 +1112,21 @@ Public Class clsFormula
             Dim lActive As DBConnector.YesNoType
 
             If bActive = True Then
-                lActive = DBConnector.YesNoType.YES
+                lActive = DBConnector.YesNoType.Yes
             Else
-                lActive = DBConnector.YesNoType.NO
+                lActive = DBConnector.YesNoType.No
                 ' The same rule as in UpdateFML_Formula: a default formula cannot be made inactive
                 ' while another active version of the code exists.
                 If iDefaultEntry = 1 Then
                     sSQL = "SELECT TOP 1 ID FROM FML_Formula WHERE Code = " & typConnection.dbcConnector.Str2SQL(sFormulaCode)
-                    sSQL = sSQL & " AND Active = " & DBConnector.YesNoType.YES
+                    sSQL = sSQL & " AND Active = " & DBConnector.YesNoType.Yes
                     sSQL = sSQL & " AND ID <> " & lFormulaID
                     dtsTmp = typConnection.dbcConnector.GetDataSet(sSQL)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTmp)
-                        Case DBConnector.TrueFalseErrorType.Success
+                        Case DBConnector.TrueFalseErrorType.False
                             typConnection.chlHandler.MLMsg_Handler("clsFormula_1", MsgBoxStyle.Exclamation)
                             Return False
-                        Case DBConnector.TrueFalseErrorType.Failure
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             Return False
                     End Select
@@ -1135,10 +1135,10 @@ Public Class clsFormula
 
             sSQL &= " UPDATE FML_Formula SET Active = " & lActive & " WHERE ID = " & lFormulaID
 
-            If lActive = DBConnector.YesNoType.NO Then
-                sSQL &= " UPDATE FML_Procedure SET Active = " & DBConnector.YesNoType.NO
+            If lActive = DBConnector.YesNoType.No Then
+                sSQL &= " UPDATE FML_Procedure SET Active = " & DBConnector.YesNoType.No
                 sSQL &= " WHERE FormulaID = " & lFormulaID
-                sSQL &= " UPDATE FML_FMWorkCentre SET Active = " & DBConnector.YesNoType.NO
+                sSQL &= " UPDATE FML_FMWorkCentre SET Active = " & DBConnector.YesNoType.No
                 sSQL &= " WHERE FormulaID = " & lFormulaID
             End If
 
@@ -1183,14 +1183,14 @@ Public Class clsFormula
                     Case AdvancedTextBox.eSearchField.Description
                         sSql = sSql & " [Description] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
-                sSql = sSql & " AND [Active] = " & DBConnector.YesNoType.YES
+                sSql = sSql & " AND [Active] = " & DBConnector.YesNoType.Yes
                 ' Without the prototype view permission, or with sSearch2 = "2", only
                 ' non-prototypes are found. "1" finds only prototypes, and any other value finds
                 ' both.
                 If Not chlHandler.SecurityObject.Permission("mnuPrototypeFormula_View") Or sSearch2 = "2" Then
-                    sSql = sSql & " AND [IsPrototypeFlag] = " & DBConnector.YesNoType.NO
+                    sSql = sSql & " AND [IsPrototypeFlag] = " & DBConnector.YesNoType.No
                 ElseIf sSearch2 = "1" Then
-                    sSql = sSql & " AND [IsPrototypeFlag] = " & DBConnector.YesNoType.YES
+                    sSql = sSql & " AND [IsPrototypeFlag] = " & DBConnector.YesNoType.Yes
                 End If
 
                 ' A positive numeric sSearch1 limits the search to active formulas linked to that
@@ -1205,14 +1205,14 @@ Public Class clsFormula
             dtsTmp = chlHandler.DatabaseObject.GetDataSet(sSql)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsTmp)
-                Case DBConnector.TrueFalseErrorType.Failure
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException)
                     chlHandler.DatabaseObject.ClearErrorException()
                     Return False
-                Case DBConnector.TrueFalseErrorType.NoDataFound
+                Case DBConnector.TrueFalseErrorType.True
                     'We expect everything in the text to be found immediately, not like incremental text
                     Return False
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     ' More than one match is treated as not found, so an unclear code or
                     ' description does not pick a formula.
                     If dtsTmp.Tables(0).Rows.Count > 1 Then Return False
@@ -1251,7 +1251,7 @@ Public Class clsFormula
             Dim lPackNodeID As Long = -2
 
             If _sPackaging = "" Then
-                _sPackaging = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCHPARAM_TEXT_EQUAL, "Packaging", ManageParameters.SearchParam_SortByTypes.SEARCHPARAM_SORTBY_ORDERNO)
+                _sPackaging = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Packaging", ManageParameters.SearchParam_SortByTypes.Description)
             End If
 
             trvFormula.BeginUpdate()
@@ -1266,7 +1266,7 @@ Public Class clsFormula
                 End While
                 typCurrentLine = New cls_FML_FormulaLine
                 typCurrentLine.MixName = _sPackaging
-                typCurrentLine.MixHeading = CType(DBConnector.YesNoType.YES, Long)
+                typCurrentLine.MixHeading = CType(DBConnector.YesNoType.Yes, Long)
                 typCurrentLine.ID = lPackNodeID
                 typCurrentLine._IsAddedFormula = True
                 If typLines.Count > 0 Then
@@ -1289,7 +1289,7 @@ Public Class clsFormula
             For lLoopCounter = 0 To typLines.Count - 1
                 typCurrentLine = typLines.Item(CInt(lLoopCounter))
                 ' Add lines to treeview.
-                If (typCurrentLine.IsPackaging = DBConnector.YesNoType.NO And typCurrentLine.IsPrePack = DBConnector.YesNoType.NO And _
+                If (typCurrentLine.IsPackaging = DBConnector.YesNoType.No And typCurrentLine.IsPrePack = DBConnector.YesNoType.No And _
                         typCurrentLine._IsParentPrePack = False And typCurrentLine._IsParentPackaging = False) _
                         OrElse typCurrentLine.ParentProductID = lParentProductID _
                         OrElse (typCurrentLine._IsAddedFormula = True And typCurrentLine._IsParentPrePack = False And _
@@ -1298,7 +1298,7 @@ Public Class clsFormula
                     UpdateNodeText(lUOMID, sUOMCode, typCurrentLine, ndeCurrent, eDisplay, typConnection)
 
                     ' Pack lines with no parent are hung under the packaging heading's ID.
-                    If (typCurrentLine.IsPackaging = DBConnector.YesNoType.YES OrElse typCurrentLine.IsPrePack = DBConnector.YesNoType.YES) _
+                    If (typCurrentLine.IsPackaging = DBConnector.YesNoType.Yes OrElse typCurrentLine.IsPrePack = DBConnector.YesNoType.Yes) _
                             AndAlso typCurrentLine.ParentID = 0 Then
                         typCurrentLine.ParentID = lPackNodeID
                         typCurrentLine._ParentMixName = typCurrentLine.MixName
@@ -1311,7 +1311,7 @@ Public Class clsFormula
                         ndeTop.Nodes.Add(ndeCurrent)
                     ElseIf Not hshVariableNodes.ContainsKey(typCurrentLine.ParentID) AndAlso Not hshVariableNodes.ContainsKey(typCurrentLine._OtherFormulaNodeID) Then
                         ' Parent is not on tree yet so add new node as a child of the top formula
-                        If typCurrentLine.MixHeading = CType(DBConnector.YesNoType.YES, Long) Then
+                        If typCurrentLine.MixHeading = CType(DBConnector.YesNoType.Yes, Long) Then
                             sParentDesc = typCurrentLine.MixName
                         Else
                             sParentDesc = typCurrentLine._ProductDesc
@@ -1384,7 +1384,7 @@ Public Class clsFormula
             If ndePackaging Is Nothing Then
                 Dim typPackagingNode As New cls_FML_FormulaLine
                 typPackagingNode.MixName = _sPackaging
-                typPackagingNode.MixHeading = CType(DBConnector.YesNoType.YES, Long)
+                typPackagingNode.MixHeading = CType(DBConnector.YesNoType.Yes, Long)
                 typPackagingNode.ID = -1
                 ndePackaging = New TreeNode(_sPackaging)
                 ndePackaging.Tag = typPackagingNode.ID
@@ -1402,7 +1402,7 @@ Public Class clsFormula
                 With typLine
                     ndeParent = Nothing
                     ' Ensure the node is pre pack or packaging line.
-                    If (.IsPackaging = DBConnector.YesNoType.YES OrElse .IsPrePack = DBConnector.YesNoType.YES) AndAlso _
+                    If (.IsPackaging = DBConnector.YesNoType.Yes OrElse .IsPrePack = DBConnector.YesNoType.Yes) AndAlso _
                     Not ._IsAddedFormula OrElse ._IsParentPrePack OrElse ._IsParentPackaging Then
                         ' Is this pack for the same product (if we clone this all insert this if-then-else is superfluous but useful for normal tree)
                         If .ParentProductID = lParentProductID Then
@@ -1473,7 +1473,7 @@ Public Class clsFormula
             If ndePackaging Is Nothing Then
                 Dim typPackagingNode As New cls_FML_FormulaLine
                 typPackagingNode.MixName = _sPackaging
-                typPackagingNode.MixHeading = CType(DBConnector.YesNoType.YES, Long)
+                typPackagingNode.MixHeading = CType(DBConnector.YesNoType.Yes, Long)
                 typPackagingNode.ID = -1
                 ndePackaging = New TreeNode(_sPackaging)
                 ndePackaging.Tag = typPackagingNode.ID
@@ -1526,8 +1526,8 @@ Public Class clsFormula
                 For lLoopCounter2 As Integer = 0 To ndeStart.Nodes(lLoopCounter).Nodes.Count - 1
                     ndeParent = ndeStart.Nodes(lLoopCounter).Nodes(lLoopCounter2)
                     typTmp = CType(hstProcessNodes(ndeParent.Tag), cls_FML_FormulaLine)
-                    If typTmp.IsPackaging = DBConnector.YesNoType.YES OrElse _
-                            (typTmp.IsPrePack = DBConnector.YesNoType.YES AndAlso typTmp._IsAddedFormula = False) OrElse _
+                    If typTmp.IsPackaging = DBConnector.YesNoType.Yes OrElse _
+                            (typTmp.IsPrePack = DBConnector.YesNoType.Yes AndAlso typTmp._IsAddedFormula = False) OrElse _
                             typTmp._IsParentPackaging OrElse typTmp._IsParentPrePack Then
                         lstNodesToRemove.Add(ndeParent)
                     End If
@@ -1606,7 +1606,7 @@ Public Class clsFormula
                 Exit Sub
             End If
             lValue = CType(Val(typPreference.GetValue("DESCRIPTION_IN_TREE", clsDefaultValueVar.EnumReturnValue.DefaultValue)), Long)
-            Select Case clsParamVar.GetEnum(typConnection, "DEF_DISPLAY_IN_TREE", lValue, ManageParameters.ReturnTypes.Enum_Long, False)
+            Select Case clsParamVar.GetEnum(typConnection, "DEF_DISPLAY_IN_TREE", lValue, ManageParameters.ReturnTypes.NumField1, False)
                 Case 0
                     rdoCode.Checked = True
                 Case 1
@@ -1850,9 +1850,9 @@ Public Class clsFormula
                     'If make old inactive = true then set.
                     typFormula._MakeOldInactive = bMakeOldInactive
                     If bMakeDefault = True Then
-                        typFormula.DefaultEntry = CType(DBConnector.YesNoType.YES, Integer)
+                        typFormula.DefaultEntry = CType(DBConnector.YesNoType.Yes, Integer)
                     Else
-                        typFormula.DefaultEntry = CType(DBConnector.YesNoType.NO, Integer)
+                        typFormula.DefaultEntry = CType(DBConnector.YesNoType.No, Integer)
                     End If
                 End If
 
@@ -1878,7 +1878,7 @@ Public Class clsFormula
                     typTmpDataView.RowFilter = "FormulaID = " & dtvLines(0)("ChildFormulaID")
 
                     'Or Cell and Formula is actually same product as its formula.
-                    If typTmpDataView.Count > 0 AndAlso typTmpDataView(0)("IsProcessed") = DBConnector.YesNoType.YES Then
+                    If typTmpDataView.Count > 0 AndAlso typTmpDataView(0)("IsProcessed") = DBConnector.YesNoType.Yes Then
                         For lLineCounter = 0 To typFormula.FormulaLines.Count - 1
                             With typFormula.FormulaLines(lLineCounter)
                                 If (.ProductID = dtvLines(0)("LineProductID")) And (.OtherFormulaID = dtvLines(0)("ChildFormulaID")) Then
@@ -1906,7 +1906,7 @@ Public Class clsFormula
                 For lProcessedCntr = 0 To typTmpDataView.Count - 1
                     'set the calling cell set the new formula
                     typTmpDataView(lProcessedCntr)("NewFormulaID") = typFormula.ID
-                    typTmpDataView(lProcessedCntr)("IsProcessed") = DBConnector.YesNoType.YES
+                    typTmpDataView(lProcessedCntr)("IsProcessed") = DBConnector.YesNoType.Yes
                     RaiseEvent UpdateProcessed(Me, New EventArgs) 'Update the progress bar
                 Next
 
@@ -1994,7 +1994,7 @@ Public Class clsFormula
                     ' Ordinary lines and pack lines for this finished product count. Added-formula
                     ' lines are skipped because their sub-formula is worked out through the nested
                     ' call.
-                    If .ProductID > 0 AndAlso (.IsPrePack = DBConnector.YesNoType.NO And .IsPackaging = DBConnector.YesNoType.NO _
+                    If .ProductID > 0 AndAlso (.IsPrePack = DBConnector.YesNoType.No And .IsPackaging = DBConnector.YesNoType.No _
                             Or .ParentProductID = lFinProductID) AndAlso Not ._IsAddedFormula Then
                         Dim decLineRequired As Decimal
                         decLineRequired = clsBatchCard.GetFormulaLineQty(typFormula.BaseQty, decFormulaQtyRequired, decStockOnHandQty, typTargetUOM, dtvWastage, lFinProductID, typLine, typConnection, 6, False, typFormula)

@@ -127,7 +127,7 @@ Public Class clsFormulaContainer
             sSQL = GetSQL_FML_FormulaContainer(typConnection, " WHERE FML_FormulaContainer.FormulaID = " & lFormulaID)
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
             ' Only Error_Occured is reported. An empty result still goes on to SetDefault.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error_Occured Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsData, "")
@@ -181,8 +181,8 @@ Public Class clsFormulaContainer
         Dim typFML_FormulaContainer As New cls_FML_FormulaContainer
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.True_
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typFML_FormulaContainer.ID = .Item("ID")
                         typFML_FormulaContainer.FormulaID = .Item("FormulaID")

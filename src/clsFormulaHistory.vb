@@ -8,8 +8,8 @@ Public Class clsFormulaHistory
         Dim typFML_FormulaHistory As New cls_FML_FormulaHistory
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.True_
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typFML_FormulaHistory.ID = .Item("ID")
                         ' LogWhen is the only column guarded against DBNull. When it is null, it

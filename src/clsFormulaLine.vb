@@ -370,7 +370,7 @@ Public Class clsFormulaLine
                 'get the ID of the country of origin property
                 sSQL = "SELECT [MasterProperties].[ID] "
                 sSQL &= " FROM [QA_MasterProperties] [MasterProperties] "
-                sSQL &= " WHERE [MasterProperties].[CategoryPID] = " & clsParamVar.GetID(typConnection, "QA_PROPERTY_CATEGORY_GROUP", 3, ManageParameters.ReturnTypes.typCode, False)
+                sSQL &= " WHERE [MasterProperties].[CategoryPID] = " & clsParamVar.GetID(typConnection, "QA_PROPERTY_CATEGORY_GROUP", 3, ManageParameters.ReturnTypes.NumField1, False)
                 sSQL &= " AND [MasterProperties].[Property] = 'CountryOfOrigin' "
                 dstTemp = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstTemp)

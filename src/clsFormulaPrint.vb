@@ -19,7 +19,7 @@ Public Class clsFormulaPrint
 
 	Private Const dPortraitHeight As Double = 297.0#
 
-	Private _stbCurrentPage As New Text.StringBuilder
+	Private _stbCurrentPage As New System.Text.StringBuilder
 	Private _sPages() As String
 
 	''' <summary>Printed on page/notes that continued to next page(s)</summary>
@@ -140,7 +140,7 @@ Public Class clsFormulaPrint
 
 			If defBatchCardPrint.GetValue("AUTO_ISSUE_CONSUME", clsDefaultValueVar.EnumReturnValue.DefaultValue) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.Code) Then _bExcludeConsumables = True
 
-			_sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Equal, "(Cont.)", SearchParam_SortByTypes.None)
+			_sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "(Cont.)", SearchParam_SortByTypes.None)
 			' Must run before PopulatePartsList, which uses _typTargetWeight as the target UOM
 			' for main formula lines.
 			Call clsProduct.GetDefaultProductTargetAmount(-1, _typPrintCriteria.ProductID, _typTargetWeight, typConnection)
@@ -285,7 +285,7 @@ Public Class clsFormulaPrint
 
 			Next iPage
 
-			Call Multilingual.clsPrinting.GetPrintingImages(_stbCurrentPage.ToString(), _hstImages, typConnection)
+			Call clsPrinting.GetPrintingImages(_stbCurrentPage.ToString(), _hstImages, typConnection)
 
 			Dim appPreview As New Print_Preview.PrintPreview(False)
 			If bPreview Then

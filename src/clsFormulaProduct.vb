@@ -16,7 +16,7 @@ Public Class clsFormulaProduct
         Try
             typError = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case typError
-                Case DBConnector.TrueFalseErrorType.ResultsExist
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow past the last row throws, which the Catch reports; the object returned
                     ' then has default values.
                     row = dtsDataset.Tables(0).Rows(lRow)
@@ -26,7 +26,7 @@ Public Class clsFormulaProduct
                     typFML_FormulaProduct.IsDefault = CInt(row.Item("IsDefault"))
                     typFML_FormulaProduct.Wastage = CDec(row.Item("Wastage"))
                     row = Nothing
-                Case DBConnector.TrueFalseErrorType.ResultsDontExist
+                Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -132,7 +132,7 @@ Public Class clsFormulaProduct
 
             dsProds = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsProds)
-                Case DBConnector.TrueFalseErrorType.ResultsExist
+                Case DBConnector.TrueFalseErrorType.False
                     'create product list
                     For lCounter = 0 To dsProds.Tables(0).Rows.Count - 1
                         dtrRow = dsProds.Tables(0).Rows(lCounter)
@@ -161,7 +161,7 @@ Public Class clsFormulaProduct
                         bSuccessful = typConnection.dbcConnector.ExecTransaction(sSQL)
                     End If
 
-                Case DBConnector.TrueFalseErrorType.ResultsDontExist
+                Case DBConnector.TrueFalseErrorType.True
 
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
@@ -358,7 +358,7 @@ Public Class clsFormulaProduct
             dsFormulaProducts = GetFormulaProducts(typFormula.ID, typConnection)
 
             'record formula products
-            If typConnection.dbcConnector.DatasetIsEmpty(dsFormulaProducts) = (DBConnector.TrueFalseErrorType.ResultsExist) Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsFormulaProducts) = (DBConnector.TrueFalseErrorType.False) Then
                 For lCounter = 0 To dsFormulaProducts.Tables(0).Rows.Count - 1
                     ' Each row goes through Populate_FML_FormulaProduct, which checks the dataset
                     ' again before reading row lCounter.

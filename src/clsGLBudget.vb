@@ -11,7 +11,7 @@ Public Class clsGLBudget
         Dim typFMS_GL_Budget As New cls_FMS_GL_Budget
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DataSetNotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the row at lRow is read, which defaults to the first row.
                     With dtsDataset.Tables(0).Rows(lRow)
                         typFMS_GL_Budget.ID = .Item("ID")
@@ -26,8 +26,8 @@ Public Class clsGLBudget
                         End If
                     End With
                 ' On an empty result the new, unfilled budget is returned.
-                Case DataSetEmpty
-                Case DataSetError
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -70,15 +70,15 @@ Public Class clsGLBudget
             With typConnection
                 Dim dtsDataset As DataSet = .dbcConnector.GetDataSet(sSQL_String)
                 Select Case .dbcConnector.DatasetIsEmpty(dtsDataset)
-                    Case DataSetNotEmpty
+                    Case DBConnector.TrueFalseErrorType.False
                         Mod_GlobalVariables.gcmlFunction.SetDefault(dtsDataset, "")
                         Mod_GlobalVariables.gcmlFunction.MakeDefault(dtsDataset, "")
                         For I As Integer = 0 To dtsDataset.Tables(0).Rows.Count - 1
                             typReturn(I) = clsGLMonthlyMovement.Populate_FMS_GL_MonthlyMovement(dtsDataset, typConnection, I)
                         Next
-                    Case DataSetEmpty
+                    Case DBConnector.TrueFalseErrorType.True
                         .chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, New Exception("No Months found for Year"), MsgBoxStyle.Critical)
-                    Case DataSetError
+                    Case DBConnector.TrueFalseErrorType.Error
                         .chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
             End With

@@ -16,7 +16,7 @@ Public Class clsGLCostCentre
             ' On an empty dataset or an error, a new default object is returned, so callers cannot
             ' tell "not found" from a loaded record by the return value alone.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
 
@@ -397,7 +397,7 @@ Public Class clsGLCostCentre
             ' The separator is looked up once and kept in a shared field for later calls. If the
             ' parameter is empty, this returns "" and the update treats that as failure.
             If _sSeparator = "" Then
-                _sSeparator = typConnection.prmParameters.GetParamID("GL_FORMATS", ManageParameters.SearchParam_Types.sParamName, "GL_Format", ManageParameters.SearchParam_SortByTypes.sDescription)
+                _sSeparator = typConnection.prmParameters.GetParamID("GL_FORMATS", ManageParameters.SearchParam_Types.Code, "GL_Format", ManageParameters.SearchParam_SortByTypes.Description)
                 If _sSeparator = "" Then Return ""
             End If
             ' This rebuilds every linked account number as code + separator + account number.
@@ -438,7 +438,7 @@ Public Class clsGLCostCentre
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return True
                 Case DBConnector.TrueFalseErrorType.False
@@ -499,7 +499,7 @@ Public Class clsGLCostCentre
             Dim dtsData As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 

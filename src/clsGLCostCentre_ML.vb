@@ -290,15 +290,15 @@ Public Class clsGLCostCentre_ML
             Select Case typConnection.dbcConnector.DatasetIsEmpty(myDataSet)
                 ' A failed query is reported and treated as "not found".
                 ' Update_FMS_GL_CostCentre_ML then builds an insert.
-                Case clsDBConnector.enumCheckDatasetResult.HasError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                       typConnection.dbcConnector.GetErrorException, _
                                                       MsgBoxStyle.Critical)
 
                     Return False
-                Case clsDBConnector.enumCheckDatasetResult.HasAtLeastOnRecord
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case clsDBConnector.enumCheckDatasetResult.IsEmpty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 

@@ -26,12 +26,12 @@ Public Class clsGLMappingDetail
                 ' default property values. The returned object alone does not show which of the
                 ' two happened.
                 Select Case .dbcConnector.DatasetIsEmpty(dtsDataset)
-                    Case Is = DBConnectionError
-                        .chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .dbcConnector.GetErrorException, Critical)
-                    Case Is = DatasetEmpty
+                    Case Is = DBConnector.TrueFalseErrorType.Error
+                        .chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                    Case Is = DBConnector.TrueFalseErrorType.True
                         'Do Nothing
 
-                    Case Is = DatasetNotEmpty
+                    Case Is = DBConnector.TrueFalseErrorType.False
                         ' lRow picks the row and defaults to 0. A value above the Int32 range
                         ' fails in CInt, and an index past the last row also fails. Both failures
                         ' are caught and logged, and an unfilled object is returned.
@@ -51,7 +51,7 @@ Public Class clsGLMappingDetail
             End With
 
         Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
         Return typFMS_GL_MappingDetail
@@ -71,11 +71,11 @@ Public Class clsGLMappingDetail
             UpdateFMS_GL_MappingDetail = typConnection.dbcConnector.ExecSQL(sSQL)
 
             If Not UpdateFMS_GL_MappingDetail Then
-                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, Critical)
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
 
         Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
     End Function
@@ -98,11 +98,11 @@ Public Class clsGLMappingDetail
             InsertFMS_GL_MappingDetail = typConnection.dbcConnector.ExecSQL(sSQL)
 
             If Not InsertFMS_GL_MappingDetail Then
-                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, Critical)
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
 
         Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
     End Function
@@ -138,7 +138,7 @@ Public Class clsGLMappingDetail
 
         Catch ex As Exception
             sSQL = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
         Return sSQL
@@ -169,7 +169,7 @@ Public Class clsGLMappingDetail
             End With
         Catch ex As Exception
             sSQL = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
         Return sSQL
@@ -189,7 +189,7 @@ Public Class clsGLMappingDetail
             sSQL &= " [ID] = " & typFMS_GL_Mappinglines.ID
         Catch ex As Exception
             sSQL = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
         Return sSQL
@@ -205,7 +205,7 @@ Public Class clsGLMappingDetail
             sSQL &= " [GL_MappingHeaderID] = " & lGLMappingHeaderID
         Catch ex As Exception
             sSQL = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
         Return sSQL
@@ -236,7 +236,7 @@ Public Class clsGLMappingDetail
 
         Catch ex As Exception
             sSQL = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
         Return sSQL
@@ -254,7 +254,7 @@ Public Class clsGLMappingDetail
             typFMS_GL_MappingDetail = GetFMS_GL_MappingDetail(" WHERE [ID] = " & lFMS_GL_MappinglinesID, typConnection)
 
         Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
         Return typFMS_GL_MappingDetail
@@ -304,11 +304,11 @@ Public Class clsGLMappingDetail
             ' or a view with no table.
             If IsNothing(dvwValue) OrElse
                 IsNothing(dvwValue.Table) Then
-                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, Critical)
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
 
         Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
         Return dvwValue
@@ -335,7 +335,7 @@ Public Class clsGLMappingDetail
             GetFMS_GL_MappingDetail = Populate_FMS_GL_MappingDetail(typConnection.dbcConnector.GetDataSet(sSQL), typConnection, 0)
 
         Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
     End Function

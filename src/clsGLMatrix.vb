@@ -301,7 +301,7 @@ Public Class clsGLMatrix
             ' Only the first row is read. The outer query has no ORDER BY, so when several
             ' rows match, the database decides which comes first.
             Select Case intNumResults
-                Case DBConnector.TrueFalseErrorType.Some_Data_Found
+                Case DBConnector.TrueFalseErrorType.False
                     dtbDataTable = dsDataSet.Tables(0)
 
                     GetGLMatrix.ID = dtbDataTable.Rows(0).Item("GLMatrixHeaderID")
@@ -319,7 +319,7 @@ Public Class clsGLMatrix
                     dtbDataTable = Nothing
 
                 ' After an error nothing is reset, so the object comes back as it was passed.
-                Case DBConnector.TrueFalseErrorType.Error_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     strProcedure = System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString()
                     typConnection.chlHandler.Err_Handler(strProcedure, typConnection.chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
 
@@ -363,7 +363,7 @@ Public Class clsGLMatrix
             intNumResults = typConnection.chlHandler.DatabaseObject.DatasetIsEmpty(dsDataSet)
 
             Select Case intNumResults
-                Case DBConnector.TrueFalseErrorType.Some_Data_Found
+                Case DBConnector.TrueFalseErrorType.False
                     drwDataRow = dsDataSet.Tables(0).Rows(0)
 
                     GetGLMatrix.ID = drwDataRow("GLMatrixHeaderID")
@@ -391,7 +391,7 @@ Public Class clsGLMatrix
 
                     drwDataRow = Nothing
 
-                Case DBConnector.TrueFalseErrorType.Error_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     strProcedure = System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString()
                     typConnection.chlHandler.Err_Handler(strProcedure, typConnection.chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
 
@@ -437,7 +437,7 @@ Public Class clsGLMatrix
             intNumResults = dbDatabase.DatasetIsEmpty(dsDataSet)
 
             Select Case intNumResults
-                Case DBConnector.TrueFalseErrorType.Some_Data_Found
+                Case DBConnector.TrueFalseErrorType.False
                     lGLMatrixHeaderID = dsDataSet.Tables(0).Rows(0).Item("GLMatrixHeaderID")
                     lGLMatrixDetailID = dsDataSet.Tables(0).Rows(0).Item("ID")
 
@@ -452,9 +452,9 @@ Public Class clsGLMatrix
 
                     IsExist = True
 
-                Case DBConnector.TrueFalseErrorType.Text_is_Empty
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.Error_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     strProcedure = System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString()
                     typConnection.chlHandler.Err_Handler(strProcedure, dbDatabase.GetErrorException, MsgBoxStyle.Critical)
                     ' An error also returns True, so callers treat a failed lookup like an
@@ -506,14 +506,14 @@ Public Class clsGLMatrix
             intStatusCode = dbDatabase.DatasetIsEmpty(dsDataSet)
 
             Select Case intStatusCode
-                Case DBConnector.TrueFalseErrorType.Some_Data_Found
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the first matching header's ID is returned. With no match or an
                     ' error the result is 0.
                     GetGLMatrixHeaderID_JustHeader = dsDataSet.Tables(0).Rows(0).Item("ID")
 
-                Case DBConnector.TrueFalseErrorType.Text_is_Empty
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.Error_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     strProcedure = System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString()
                     typConnection.chlHandler.Err_Handler(strProcedure, dbDatabase.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -567,16 +567,16 @@ Public Class clsGLMatrix
         Try
             ' Val turns a missing or non-numeric parameter value into 0.
             lGLMatrixCodeID_WarehouseLocation = Val(typConnection.prmParameters.GetParamID("GL_MATRIX_NAME", _
-                                                                                     ManageParameters.SearchParam_Types.NUMBER_SPECIFIC, _
+                                                                                     ManageParameters.SearchParam_Types.Code, _
                                                                                      "WAREHOUSE_LOCATION", _
-                                                                                     ManageParameters.SearchParam_SortByTypes.SortByText))
+                                                                                     ManageParameters.SearchParam_SortByTypes.ID))
 
             ' The warehouse type ID is looked up by the parameter name WAREHOUSE under
             ' MATRIX_TABLE.
             lGLMatrixTableTypeID_Warehouse = Val(typConnection.prmParameters.GetParamID("MATRIX_TABLE", _
-                                                                                     ManageParameters.SearchParam_Types.NUMBER_SPECIFIC, _
+                                                                                     ManageParameters.SearchParam_Types.Code, _
                                                                                      "WAREHOUSE", _
-                                                                                     ManageParameters.SearchParam_SortByTypes.SortByText))
+                                                                                     ManageParameters.SearchParam_SortByTypes.ID))
 
             ' Only slot 1 is set. Slots 2 to 5 keep their constructed values, and their table
             ' IDs must match stored rows exactly.

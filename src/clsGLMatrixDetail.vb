@@ -24,7 +24,7 @@ Public Class clsGLMatrixDetail
             ' typResults at its defaults, so a missing record comes back as a new object with
             ' ID 0 rather than as an error.
             Select Case typConnection.chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' ====================================================
                     ' There are records to populate
                     ' ====================================================
@@ -241,7 +241,7 @@ Public Class clsGLMatrixDetail
             Dim dtsDataset As DataSet = typConnection.chlHandler.DatabaseObject.GetDataSet(sSelectStmnt)
 
             Select Case typConnection.chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' Only the first matching row is used even if several match. Active is not
                     ' read here, so it keeps its default on the returned object.
                     With dtsDataset.Tables(0).Rows(0)

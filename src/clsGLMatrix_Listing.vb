@@ -303,7 +303,7 @@ Public Class clsGLMatrix_Listing
             'set the dataset 
             GetDetailListing = typConnection.dbcConnector.GetDataSet(sSQLCommand)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(GetDetailListing) = TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(GetDetailListing) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 GetDetailListing = InitialiseDataset_Detail()
             End If
@@ -330,7 +330,7 @@ Public Class clsGLMatrix_Listing
 
             GetDetailListing = typConnection.dbcConnector.GetDataSet(sSQLCommand)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(GetDetailListing) = TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(GetDetailListing) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 GetDetailListing = InitialiseDataset_Detail()
             End If
@@ -750,7 +750,7 @@ Public Class clsGLMatrix_Listing
             ' Only Err is treated as failure; an empty but valid result keeps its own dataset and
             ' columns.
             Dim rEval As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(GetGLMatrixTableListing)
-            If rEval = TrueFalseErrorType.Err Then
+            If rEval = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 GetGLMatrixTableListing = InitialiseDataset_GLMatrixTable(typConnection)
             End If

@@ -10,7 +10,7 @@ Public Class clsGLMonthlyMovement
 
         Try
             TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If TrueFalseErrorType <> DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If TrueFalseErrorType <> DBConnector.TrueFalseErrorType.Error Then
                 If TrueFalseErrorType = DBConnector.TrueFalseErrorType.False Then
                     dtrRow = dtsDataset.Tables(0).Rows(lRow)
                     objFMS_GL_MonthlyMovement.ID = dtrRow("ID")
@@ -90,7 +90,7 @@ Public Class clsGLMonthlyMovement
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Dim TrueFalseErrorType As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If TrueFalseErrorType <> DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If TrueFalseErrorType <> DBConnector.TrueFalseErrorType.Error Then
                 If TrueFalseErrorType = DBConnector.TrueFalseErrorType.False Then
                     ' The result is assigned only when a row came back. On an empty result or an
                     ' error, the function returns the default 0.

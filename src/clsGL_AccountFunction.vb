@@ -54,7 +54,7 @@ Public Class clsGL_AccountFunction
                ' Only No means rows are present. The Error result passes the connector's own
                ' exception to the handler.
                Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                   Case TrueFalseErrorType.No
+                   Case TrueFalseErrorType.False
                        With dtsDataset.Tables(0).Rows(lRow)
                            ocFMS_GL_Account.ID = CLng(.Item("ID"))
                            ocFMS_GL_Account.CostCentreID = CLng(.Item("CostCentreID"))

@@ -86,13 +86,13 @@ Public Class clsGL_Calendar
                 ' DatasetIsEmpty reports three states. TrueCondition means no row, which keeps
                 ' the 0 default.
                 Select Case .DatasetIsEmpty(dstGLYearID)
-                    Case TrueFalseErrorType.ErrorHasOccured
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException, MsgBoxStyle.Critical)
 
-                    Case TrueFalseErrorType.TrueCondition
+                    Case TrueFalseErrorType.True
                         'Do Nothing
 
-                    Case TrueFalseErrorType.FalseCondition
+                    Case TrueFalseErrorType.False
                         'GL_YearID
                         lGLYearID = dstGLYearID.Tables(0).Rows(0)("YearID")
 
@@ -631,14 +631,14 @@ Public Class clsGL_Calendar
             Dim dstTemp As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstTemp)
-                Case TrueFalseErrorType.ErrorHasOccured
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case TrueFalseErrorType.TrueCondition
+                Case TrueFalseErrorType.True
                     Return False
 
-                Case TrueFalseErrorType.FalseCondition
+                Case TrueFalseErrorType.False
                     'Retrieve details
 
                     'More than 1 record

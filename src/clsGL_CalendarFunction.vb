@@ -24,7 +24,7 @@ Public Class clsGL_CalendarFunction
             ' Fasle means the dataset has rows. Null means it has none, and the default object is
             ' kept.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     ' An lRow past the last row throws and is handled by the Catch below.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         typReturn.ID = CLng(.Item("ID"))
@@ -46,8 +46,8 @@ Public Class clsGL_CalendarFunction
                         typReturn.CreditorStatusID = CLng(.Item("CreditorStatusID"))
                         typReturn.DebtorStatusID = CLng(.Item("DebtorStatusID"))
                     End With
-                Case DBConnector.TrueFalseErrorType.Null
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
         Catch ex As Exception
@@ -139,7 +139,7 @@ Public Class clsGL_CalendarFunction
         Try
             ' The value meaning "open" comes from the GL_PERIOD_STATUS parameter for OPEN. Val
             ' turns a non-numeric result into 0.
-            Dim lOpenStatus As Long = CLng(Val(clsParamVar.GetValue(typConnection, "GL_PERIOD_STATUS", , eGL_Period_Status.OPEN)))
+            Dim lOpenStatus As Long = CLng(Val(clsParamVar.GetValue(typConnection, "GL_PERIOD_STATUS", ReturnTypes.NumField1, eGL_Period_Status.OPEN)))
             With typConnection.dbcConnector
                 Dim sCondition As String = "", sSQL As String = ""
 
@@ -257,13 +257,13 @@ Public Class clsGL_CalendarFunction
                 Dim dts As DataSet = .GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dts)
-                    Case DBConnector.TrueFalseErrorType.Fasle
+                    Case DBConnector.TrueFalseErrorType.False
                         typPeriod = Populate_FMS_GL_Calendar(dts, typConnection)
                         ' True only when a row was found. An empty result or a query error leaves
                         ' it False.
                         bReturn = True
-                    Case DBConnector.TrueFalseErrorType.Null
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.True
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException)
                 End Select
             End With
@@ -289,10 +289,10 @@ Public Class clsGL_CalendarFunction
 
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dts)
-                    Case DBConnector.TrueFalseErrorType.Fasle
+                    Case DBConnector.TrueFalseErrorType.False
                         sReturn = dts.Tables(0).Rows(0)("GLPeriod").ToString
-                    Case DBConnector.TrueFalseErrorType.Null
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.True
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException)
                 End Select
             End With
@@ -324,7 +324,7 @@ Public Class clsGL_CalendarFunction
 
             Dim sGLPeriod As String = "", sCondition As String = ""
 
-            If clsModulesInstalled.IsModuleInst(LANTAVIA_Enums.enumLANTAVIAModules.mod_Fin_GL, typConnection) Then
+            If clsModulesInstalled.IsModuleInst(ICS_Enums.enumLANTAVIAModules.mod_Fin_GL, typConnection) Then
                 ' GLPeriod is taken as four year digits plus a two-digit period, e.g. "202403"
                 ' gives 2024 - 1 and "03", so "202303".
                 sGLPeriod = Val(Left(typGLPeriod.GLPeriod, 4)) - 1 & Right(typGLPeriod.GLPeriod, 2)
@@ -363,7 +363,7 @@ Public Class clsGL_CalendarFunction
 
             Dim sGLPeriod As String = "", sSQL As String = ""
 
-            If clsModulesInstalled.IsModuleInst(LANTAVIA_Enums.enumLANTAVIAModules.mod_Fin_GL, typConnection) Then
+            If clsModulesInstalled.IsModuleInst(ICS_Enums.enumLANTAVIAModules.mod_Fin_GL, typConnection) Then
                 sGLPeriod = Val(Left(typGLPeriod.GLPeriod, 4)) - 1 & Right(typGLPeriod.GLPeriod, 2)
             Else
                 Dim dteStoreDate As Date = typGLPeriod.PeriodStartDate.AddDays(15)
@@ -378,10 +378,10 @@ Public Class clsGL_CalendarFunction
             Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dts)
-                    Case DBConnector.TrueFalseErrorType.Fasle
+                    Case DBConnector.TrueFalseErrorType.False
                         typReturn = Populate_FMS_GL_Calendar(dts, typConnection)
-                    Case DBConnector.TrueFalseErrorType.Null
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.True
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException)
                 End Select
             End With
@@ -410,10 +410,10 @@ Public Class clsGL_CalendarFunction
             Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dts)
-                    Case DBConnector.TrueFalseErrorType.Fasle
+                    Case DBConnector.TrueFalseErrorType.False
                         typReturn = Populate_FMS_GL_Calendar(dts, typConnection)
-                    Case DBConnector.TrueFalseErrorType.Null
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.True
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException)
                 End Select
             End With
@@ -446,11 +446,11 @@ Public Class clsGL_CalendarFunction
             Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("frmGLPeriodClose_11", MsgBoxStyle.Exclamation, typGLPeriod.GLPeriod)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Null
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
 
@@ -466,11 +466,11 @@ Public Class clsGL_CalendarFunction
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("frmGLPeriodClose_12", MsgBoxStyle.Exclamation, typGLPeriod.GLPeriod)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Null
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
 
@@ -484,11 +484,11 @@ Public Class clsGL_CalendarFunction
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("frmGLPeriodClose_13", MsgBoxStyle.Exclamation, typGLPeriod.GLPeriod)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Null
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
             Return True
@@ -520,11 +520,11 @@ Public Class clsGL_CalendarFunction
             Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("frmGLPeriodClose_14", MsgBoxStyle.Exclamation, typGLPeriod.GLPeriod)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Null
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
 
@@ -538,11 +538,11 @@ Public Class clsGL_CalendarFunction
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("frmGLPeriodClose_15", MsgBoxStyle.Exclamation, typGLPeriod.GLPeriod)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Null
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
 
@@ -555,11 +555,11 @@ Public Class clsGL_CalendarFunction
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("frmGLPeriodClose_16", MsgBoxStyle.Exclamation, typGLPeriod.GLPeriod)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Null
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
             Return True
@@ -581,7 +581,7 @@ Public Class clsGL_CalendarFunction
             Dim dts As DataSet
             ' Status ID that marks a journal as reviewed. It is used below to let reviewed but
             ' unposted journals through.
-            Dim lReviewedStatus As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS")
+            Dim lReviewedStatus As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Approved, ReturnTypes.NumField1)
 
             If IsCreditorsOKToClose(typGLPeriod, typConnection) = False Then Return False
 
@@ -597,13 +597,13 @@ Public Class clsGL_CalendarFunction
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Null
+                Case DBConnector.TrueFalseErrorType.True
                     'OK
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     'ERR
                     typConnection.chlHandler.MLMsg_Handler("frmGLPeriodClose_17", MsgBoxStyle.Exclamation, typGLPeriod.GLPeriod)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
 
@@ -617,13 +617,13 @@ Public Class clsGL_CalendarFunction
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Null
+                Case DBConnector.TrueFalseErrorType.True
                     'OK
-                Case DBConnector.TrueFalseErrorType.Fasle
+                Case DBConnector.TrueFalseErrorType.False
                     'ERR
                     typConnection.chlHandler.MLMsg_Handler("frmGLPeriodClose_18", MsgBoxStyle.Exclamation, typGLPeriod.GLPeriod)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
             End Select
 

@@ -16,8 +16,8 @@ Public Class clsGL_ValidatePeriod
         Try
             ' The closed status is the ID of the GL_PERIOD_STATUS parameter whose value is "2".
             ' Each period status field is compared against that ID.
-            lCloseStatus = CLng(typConnection.prmParameters.GetParamID("GL_PERIOD_STATUS", ManageParameters.SearchParam_Types.bytSearchBy,
-            "2", ManageParameters.SearchParam_SortByTypes.bytParamValue))
+            lCloseStatus = CLng(typConnection.prmParameters.GetParamID("GL_PERIOD_STATUS", ManageParameters.SearchParam_Types.NumField1,
+            "2", ManageParameters.SearchParam_SortByTypes.ID))
             ' A date with no GL period counts as closed, so the caller blocks the posting just as
             ' it would for a closed period.
             If clsGL_CalendarFunction.GetGLPeriodID(dteDate, typFMSCalendar, False, typConnection, eStatusField) = False Then

@@ -41,9 +41,9 @@ Public Class clsGMPurchaseOrder
         Dim typGM_PurchaseOrder As New cls_GM_PurchaseOrder
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name.ToString, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.No
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the row at lRow is copied, and the default 0 takes the first row. An
                     ' index past the last row raises, is caught, and leaves the object blank.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -244,9 +244,9 @@ Public Class clsGMPurchaseOrder
             ' DatasetIsEmpty answers Yes, No or ErrorOccurred. Only Yes means that no matching row
             ' exists.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(strSQL))
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name.ToString, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.Yes
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
                 Case Else
                     ' do nothing
@@ -297,11 +297,11 @@ Public Class clsGMPurchaseOrder
             ' the first.
             dtsDataset = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name.ToString, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 ' On an empty result or an error, a new blank object is returned, never Nothing.
-                Case DBConnector.TrueFalseErrorType.No
+                Case DBConnector.TrueFalseErrorType.False
                     typGM_PurchaseOrder = Populate_GM_PurchaseOrder(dtsDataset, typConnection)
                 Case Else
                     ' do nothing

@@ -8,9 +8,9 @@ Public Class clsGMStockTransactionAdvice
 			' An empty dataset leaves the new object at its defaults, so the caller always gets an
 			' object back, never Nothing.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.TrueValue
+				Case DBConnector.TrueFalseErrorType.True
 					' the dataset is empty
-				Case DBConnector.TrueFalseErrorType.FalseValue
+				Case DBConnector.TrueFalseErrorType.False
 					' the dataset has records
 					With dtsDataset.Tables(0).Rows(CInt(lRow))
 						typThis.ID = CLng(.Item("ID"))
@@ -284,12 +284,12 @@ Public Class clsGMStockTransactionAdvice
 			dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.ErrorValue
+				Case DBConnector.TrueFalseErrorType.Error
 					' error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Return False
 
-				Case DBConnector.TrueFalseErrorType.FalseValue
+				Case DBConnector.TrueFalseErrorType.False
 					For iLoop = 0 To dtsDataset.Tables(0).Rows.Count - 1
 
 						' for each record found create a record in the Stock Transaction Advice table
@@ -319,7 +319,7 @@ Public Class clsGMStockTransactionAdvice
 					' save the last value of bOK
 					Return bOK
 
-				Case DBConnector.TrueFalseErrorType.TrueValue
+				Case DBConnector.TrueFalseErrorType.True
 					' no records
 					Return True
 
@@ -354,12 +354,12 @@ Public Class clsGMStockTransactionAdvice
 			' function then ends without a Return and yields False, unlike AddPickupAdvice, which
 			' returns True when nothing matches.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-				Case DBConnector.TrueFalseErrorType.ErrorValue
+				Case DBConnector.TrueFalseErrorType.Error
 					' error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Return False
 
-				Case DBConnector.TrueFalseErrorType.FalseValue
+				Case DBConnector.TrueFalseErrorType.False
 					For iLoop = 0 To dtsData.Tables(0).Rows.Count - 1
 
 						typAdvice = New cls_GM_StockTransactionAdvice
@@ -454,10 +454,10 @@ Public Class clsGMStockTransactionAdvice
 				Dim dtsDataset As DataSet = .GetDataSet(sSQL)
 				' TrueValue has no case here, so no match falls through to Return False below.
 				Select Case .DatasetIsEmpty(dtsDataset)
-					Case DBConnector.TrueFalseErrorType.ErrorValue
+					Case DBConnector.TrueFalseErrorType.Error
 						typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
 						Return False
-					Case DBConnector.TrueFalseErrorType.FalseValue
+					Case DBConnector.TrueFalseErrorType.False
 						' found notification
 						Return True
 				End Select
@@ -512,10 +512,10 @@ Public Class clsGMStockTransactionAdvice
 				sSQL = sSQL & " AND [ProductCode] = " & .Str2SQL(sProductCode)
 				Dim dtsDataSet As DataSet = .GetDataSet(sSQL)
 				Select Case .DatasetIsEmpty(dtsDataSet)
-					Case DBConnector.TrueFalseErrorType.TrueValue
+					Case DBConnector.TrueFalseErrorType.True
 						' No received found, return 0
 
-					Case DBConnector.TrueFalseErrorType.FalseValue
+					Case DBConnector.TrueFalseErrorType.False
 						With dtsDataSet.Tables(0)
 							' SUM over no matching rows still gives one row holding NULL. ToString
 							' turns that into "", and Val("") is 0, so a missing order reads as 0

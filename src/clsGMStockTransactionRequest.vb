@@ -372,7 +372,7 @@ Public Class clsGMStockTransactionRequest
 
                 strSQL = "UPDATE [GM_StockTransactionRequest] "
                 strSQL &= " SET "
-                strSQL &= " [Processed] = " & CStr(DBConnector.YesNoType.iYes)
+                strSQL &= " [Processed] = " & CStr(DBConnector.YesNoType.Yes)
                 ' The database server's clock stamps the date, not the client's, so all callers
                 ' share one time source.
                 strSQL &= " , [ProcessedDate] = getdate() "

@@ -17,12 +17,12 @@ Public Class clsGPSDriver
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ERRORFOUND
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                 typConnection.dbcConnector.GetErrorException(), _
                                 MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         Populate_TMS_GPSDriver.ID = .Item("ID")
                         Populate_TMS_GPSDriver.DriverID = .Item("DriverID")
@@ -219,7 +219,7 @@ Public Class clsGPSDriver
 
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ERRORFOUND
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 ' SetDefault also runs when no rows are found. Only a reported error skips it, and
                 ' the dataset is then returned as the connector gave it.

@@ -19,16 +19,16 @@ Public Class clsGS1Barcode
                 ' Tries a two-character prefix before three, so a configured two-character prefix
                 ' always wins. The match yields a ParamCode, which keys the remaining lookups;
                 ' zero means not configured.
-                lGS1Prefix = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, GS1Prefix, ReturnTypes.ParamCode))
+                lGS1Prefix = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, GS1Prefix, ReturnTypes.Code))
                 If lGS1Prefix = 0 Then
                     GS1Prefix = Left(sBarcode, 3)
-                    lGS1Prefix = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, GS1Prefix, ReturnTypes.ParamCode))
+                    lGS1Prefix = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, GS1Prefix, ReturnTypes.Code))
                 End If
                 If lGS1Prefix = 0 Then Exit While
 
-                Dim DataType As Int64 = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.ParamCode, lGS1Prefix, ReturnTypes.Description))
-                Dim DataLength As Integer = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.ParamCode, lGS1Prefix, ReturnTypes.NumField2)
-                Dim FixedLength As YesNoType = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.ParamCode, lGS1Prefix, ReturnTypes.DropDownID))
+                Dim DataType As Int64 = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.Code, lGS1Prefix, ReturnTypes.Description))
+                Dim DataLength As Integer = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.Code, lGS1Prefix, ReturnTypes.NumField2)
+                Dim FixedLength As YesNoType = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.Code, lGS1Prefix, ReturnTypes.FlagField1))
 
                 Dim dDateValue As Date
                 Dim nNumericValue As Decimal
@@ -45,12 +45,12 @@ Public Class clsGS1Barcode
                         End If
                         sBarcode = sBarcode.Substring(GS1Prefix.Length + DataLength)
                     Case ParamVarDataTypes.statLorralixNumeric
-                        If FixedLength = YesNoType.YES Then
+                        If FixedLength = YesNoType.Yes Then
                             nNumericValue = Val(Mid(sBarcode, GS1Prefix.Length + 1, DataLength))
                             sBarcode = Mid(sBarcode, GS1Prefix.Length + DataLength + 1)
                         End If
                     Case ParamVarDataTypes.statLorralixList
-                        If FixedLength = YesNoType.YES Then
+                        If FixedLength = YesNoType.Yes Then
                             SerialBatch = sBarcode.Substring(GS1Prefix.Length, DataLength)
                             sBarcode = sBarcode.Substring(GS1Prefix.Length + DataLength)
                         Else
@@ -70,7 +70,7 @@ Public Class clsGS1Barcode
                 ' Date members take dDateValue and the rest take SerialBatch, which keep their
                 ' values from earlier passes. A prefix's data type must therefore match its ICS
                 ' field.
-                Dim ICSField As Int64 = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.ParamCode, lGS1Prefix, ReturnTypes.ExtField1))
+                Dim ICSField As Int64 = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.Code, lGS1Prefix, ReturnTypes.NumField1))
                 Select Case clsParamVar.GetEnum(typConnection, "ICS_FIELD", ICSField)
                     Case ParamVarICSFields.statProductCode
                         retBarcode.ProductCode = SerialBatch

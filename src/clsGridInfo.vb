@@ -10,11 +10,11 @@ Public Class clsGridInfo
 
     Try
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case TrueFalseErrorType.Error_Occured
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name,
                                                typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
           Exit Try
-        Case TrueFalseErrorType.False_
+        Case TrueFalseErrorType.False
         Case Else
           Exit Try
       End Select
@@ -369,7 +369,7 @@ Public Class clsGridInfo
       Dim dtsGridInfo As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
       ' CDSGRID-5031 Jira
-      If typConnection.dbcConnector.DatasetIsEmpty(dtsGridInfo) = TrueFalseErrorType.Error_Occured Then
+      If typConnection.dbcConnector.DatasetIsEmpty(dtsGridInfo) = TrueFalseErrorType.Error Then
         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name,
                                 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
       End If
@@ -524,7 +524,7 @@ Public Class clsGridInfo
 
       Dim dtsGridConfigResult As DataSet = typConnection.dbcConnector.GetDataSet(sbSql.ToString)
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsGridConfigResult)
-        Case TrueFalseErrorType.Error_Occured
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
           Return Nothing
       End Select
@@ -570,10 +570,10 @@ Public Class clsGridInfo
     Try
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case TrueFalseErrorType.Error_Occured
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
           Return typSQLStatements
-        Case TrueFalseErrorType.True_
+        Case TrueFalseErrorType.True
           Return typSQLStatements
         Case Else
           'do nothing
@@ -617,9 +617,9 @@ Public Class clsGridInfo
     Try
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case TrueFalseErrorType.Error_Occured
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-        Case TrueFalseErrorType.True_
+        Case TrueFalseErrorType.True
         Case Else
           For i As Integer = 0 To dtsDataset.Tables(0).Rows.Count - 1
             lstObjects.Add(PopulateSQLStatement(dtsDataset, typConnection, i))
@@ -750,9 +750,9 @@ Public Class clsGridInfo
       Dim dtsCheck As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsCheck)
-        Case TrueFalseErrorType.Error_Occured
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-        Case TrueFalseErrorType.False_
+        Case TrueFalseErrorType.False
           CheckExists_SQL_Statements = True
       End Select
 

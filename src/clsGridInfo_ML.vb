@@ -218,12 +218,12 @@ Public Class clsGridInfo_ML
             ' Here -1 is treated as a read error, 0 as rows found and 1 as no rows. Any other
             ' value falls through to False.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(xdtData)
-                Case -1
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
                 Case 0
                     Return True
-                Case 1
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 

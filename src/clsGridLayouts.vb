@@ -1,9 +1,9 @@
 Imports DBConnector
 Partial Public Class clsGridLayouts
-    Dim _gchlHandler As Handler
+    Dim _gchlHandler As CentralHandlerLibrary.Handler
 #Region "Required"
     Protected _ParamRow As CentralHandlerLibrary.ParamDataSet.PARAMRow
-    Public Sub New(ByVal typConnection As clsConnectionVars, ByVal chlHandler As Handler)
+    Public Sub New(ByVal typConnection As clsConnectionVars, ByVal chlHandler As CentralHandlerLibrary.Handler)
         InitializeProperties(typConnection, chlHandler)
     End Sub
 
@@ -68,5 +68,34 @@ Partial Public Class clsGridLayouts
         End Try
     End Function
 
+#End Region
+#Region "Helpers"
+    Dim _typConnection As clsConnectionVars
+
+    Private Sub InitializeProperties(ByVal typConnection As clsConnectionVars, ByVal chlHandler As CentralHandlerLibrary.Handler)
+        _typConnection = typConnection
+        _gchlHandler = chlHandler
+    End Sub
+
+    ' The next free ID of the table: one more than its highest ID, 1 for an empty table.
+    Private Function GetID(ByVal sTableName As String) As Long
+        Dim dtTable As DataTable = GetDataTable("SELECT ISNULL(MAX([ID]), 0) + 1 AS NextID FROM [" & sTableName & "]")
+        If dtTable Is Nothing OrElse dtTable.Rows.Count = 0 Then Return 0
+        Return CLng(dtTable.Rows(0).Item("NextID"))
+    End Function
+
+    Private Function ExecSQL(ByVal sSQL As String) As Boolean
+        ExecSQL = _typConnection.dbcConnector.ExecSQL(sSQL)
+        If Not ExecSQL Then _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+    End Function
+
+    Private Function GetDataTable(ByVal sSQL As String) As DataTable
+        GetDataTable = _typConnection.dbcConnector.GetDataTable(sSQL)
+        If GetDataTable Is Nothing Then _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+    End Function
+
+    Private Function Str2SQL(ByVal sValue As String) As String
+        Return _typConnection.dbcConnector.Str2SQL(sValue)
+    End Function
 #End Region
 End Class

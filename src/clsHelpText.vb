@@ -10,8 +10,8 @@ Public Class clsHelpText
       ' An empty result falls through with no action, so the caller gets a new object with ID 0
       ' and empty strings; callers test ID to tell "not found" apart from a real row.
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case TrueFalseErrorType.TrueValue
-        Case TrueFalseErrorType.FalseValue
+        Case TrueFalseErrorType.True
+        Case TrueFalseErrorType.False
           ' Only row iRow is read. An index past the last row throws, which the Catch reports, and
           ' the default object is returned.
           With dtsDataset.Tables(0).Rows(iRow)
@@ -207,7 +207,7 @@ Public Class clsHelpText
       Dim strSQL As String = GetSQL_HelpText(typConnection, " WHERE [ControlName] = " & typConnection.dbcConnector.Str2SQL(sCode))
       Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
       Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-        Case TrueFalseErrorType.TrueValue
+        Case TrueFalseErrorType.True
           Return False
         ' A query error also returns False, so callers cannot tell it apart from "no such
         ' control".
@@ -215,7 +215,7 @@ Public Class clsHelpText
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
           typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
           Return False
-        Case TrueFalseErrorType.FalseValue
+        Case TrueFalseErrorType.False
           Return True
       End Select
     Catch ex As Exception

@@ -476,7 +476,7 @@ Public Class clsICSForms
             Dim sSql As String = ""
 
             ' Returns a record-set based on the configured preferred format
-            Dim typParam As ManageParameters.cls_Param = _typConnection.prmParameters.GetParamClass("ICS_FORMS_REPORT_ITEM", ManageParameters.SearchParam_SortByTypes.sptParamID, CStr(eReportItem))
+            Dim typParam As ManageParameters.cls_Param = _typConnection.prmParameters.GetParamClass("ICS_FORMS_REPORT_ITEM", ManageParameters.SearchParam_SortByTypes.NumField1, CStr(eReportItem))
             _typReportFormat = _dbReportFormat.GetFormsReportFormat(" WHERE Active = 1 AND [ReportItemID] = " & typParam.ID)
 
             ' Assume that if nothing is found then we are using legacy
@@ -485,7 +485,7 @@ Public Class clsICSForms
                 If typParam.FlagField1 = 1 Then
 
                     sSql = " SELECT TOP 1 ID FROM ("
-                    sSql &= "SELECT ID, CASE WHEN TypeID = " & clsParamVar.GetID(_typConnection, "ICS_FORMS_TYPE", 10, ManageParameters.ReturnTypes.sptParamName, False) & " THEN 1 "
+                    sSql &= "SELECT ID, CASE WHEN TypeID = " & clsParamVar.GetID(_typConnection, "ICS_FORMS_TYPE", 10, ManageParameters.ReturnTypes.NumField1, False) & " THEN 1 "
                     sSql &= "ELSE 0 END AS IsDefaultType "
                     sSql &= "FROM DWZ_Form WHERE Active=1 AND ReportItemID = " & typParam.ID
                     sSql &= ") AS Lines ORDER BY IsDefaultType, ID" ' If there are multiples, use the default type, otherwise the lowest form ID
@@ -508,7 +508,7 @@ Public Class clsICSForms
 
             Else
                 ' A configured row maps its UseReportFormatID through ICS_FORMS_REPORT_FORMAT.
-                eRetVal = CType(clsParamVar.GetEnum(_typConnection, "ICS_FORMS_REPORT_FORMAT", _typReportFormat.UseReportFormatID, ManageParameters.ReturnTypes.sptParamName, False), enumICSFormsReportFormat)
+                eRetVal = CType(clsParamVar.GetEnum(_typConnection, "ICS_FORMS_REPORT_FORMAT", _typReportFormat.UseReportFormatID, ManageParameters.ReturnTypes.NumField1, False), enumICSFormsReportFormat)
             End If
 
             _lNextReportItemID = CLng(typParam.NumField4)
@@ -537,7 +537,7 @@ Public Class clsICSForms
 
         Try
 
-            Dim lID As Long = clsParamVar.GetID(_typConnection, "ICS_FORMS_REPORT_ITEM", CInt(eReportItem), ManageParameters.ReturnTypes.sptParamName, False)
+            Dim lID As Long = clsParamVar.GetID(_typConnection, "ICS_FORMS_REPORT_ITEM", CInt(eReportItem), ManageParameters.ReturnTypes.NumField1, False)
             ' Reuses the row loaded by GetConfiguredReportFormat. It is read here only when the
             ' format was given to the constructor, and this read has no Active filter.
             If _typReportFormat Is Nothing Then
@@ -546,7 +546,7 @@ Public Class clsICSForms
             If _typReportFormat.ID = 0 Then
                 eRetVal = enumICSFormsOutputDestination.PreviewWindow
             Else
-                eRetVal = CType(clsParamVar.GetEnum(_typConnection, "ICS_FORMS_REPORT_DESTINATION", _typReportFormat.DefaultOutputTypeID, ManageParameters.ReturnTypes.sptParamName, False), enumICSFormsOutputDestination)
+                eRetVal = CType(clsParamVar.GetEnum(_typConnection, "ICS_FORMS_REPORT_DESTINATION", _typReportFormat.DefaultOutputTypeID, ManageParameters.ReturnTypes.NumField1, False), enumICSFormsOutputDestination)
             End If
 
             Dim cPrinterPreference As cls_UserPrinterPreferences = clsUserPrinterPreferences.GetPrinterPreference(_typReportFormat.ReportItemID, _typConnection)
@@ -692,11 +692,11 @@ Public Class clsICSForms
                 Return True
             End If
 
-            Dim enumReportItemID As Long = clsParamVar.GetID(_typConnection, "ICS_FORMS_REPORT_ITEM", CInt(ReportItem), ManageParameters.ReturnTypes.sptParamName, False)
+            Dim enumReportItemID As Long = clsParamVar.GetID(_typConnection, "ICS_FORMS_REPORT_ITEM", CInt(ReportItem), ManageParameters.ReturnTypes.NumField1, False)
 
             ' Only report items that have a REPRINT_AUTHORITY_DOCUMENT value are checked. A blank
             ' value lets the print through.
-            If clsParamVar.GetValue(_typConnection, "REPRINT_AUTHORITY_DOCUMENT", ManageParameters.ReturnTypes.sptParamName, enumReportItemID, ManageParameters.ReturnTypes.sptParamID, False, True) = "" Then
+            If clsParamVar.GetValue(_typConnection, "REPRINT_AUTHORITY_DOCUMENT", ManageParameters.ReturnTypes.NumField1, enumReportItemID, ManageParameters.ReturnTypes.ID, False, True) = "" Then
                 Return True
             End If
 
@@ -2236,7 +2236,7 @@ Public Class clsICSForms
             If _typForm.NextFormID > 0 Then
                 eReportItem = Me.ReportItem
             Else
-                eReportItem = CType(clsParamVar.GetValue(_typConnection, "ICS_FORMS_REPORT_ITEM", ManageParameters.ReturnTypes.sptParamID, _lNextReportItemID, ManageParameters.ReturnTypes.sptParamName, False, False), enumICSFormsReportItem)
+                eReportItem = CType(clsParamVar.GetValue(_typConnection, "ICS_FORMS_REPORT_ITEM", ManageParameters.ReturnTypes.ID, _lNextReportItemID, ManageParameters.ReturnTypes.NumField1, False, False), enumICSFormsReportItem)
             End If
             ' Print the appended report
             Using Report As New clsICSForms(_typConnection, eReportItem, enumICSFormsOutputDestination.AppendedReport Or Me.ReportDestination, _typForm.NextFormID)
@@ -2349,18 +2349,18 @@ Public Class clsICSForms
             Dim lstKeyValues As New List(Of String)
             Dim hstOverrides As New Hashtable
             ' First determine if there is even an override for the selected report type
-            Dim lReportItemID As Long = CLng(clsParamVar.GetValue(_typConnection, "ICS_FORMS_REPORT_ITEM", ManageParameters.ReturnTypes.sptParamName, ReportItem, ManageParameters.ReturnTypes.sptParamID, False, False))
+            Dim lReportItemID As Long = CLng(clsParamVar.GetValue(_typConnection, "ICS_FORMS_REPORT_ITEM", ManageParameters.ReturnTypes.NumField1, ReportItem, ManageParameters.ReturnTypes.ID, False, False))
             Dim typDWZFormOverride As cls_DWZ_FormsOverride = clsDWZ_FormsOverride.GetDWZ_FormsOverride(" WHERE Active = 1 AND ReportItemID = " & lReportItemID, _typConnection)
 
             If typDWZFormOverride IsNot Nothing AndAlso typDWZFormOverride.ID <> 0 Then
-                Dim iOverrideType As Long = CLng(Val(clsParamVar.GetValue(_typConnection, "DWZ_FORM_OVERRIDE", ManageParameters.ReturnTypes.sptParamID, typDWZFormOverride.OverrideID, ManageParameters.ReturnTypes.sptNumField1, False, False)))
+                Dim iOverrideType As Long = CLng(Val(clsParamVar.GetValue(_typConnection, "DWZ_FORM_OVERRIDE", ManageParameters.ReturnTypes.ID, typDWZFormOverride.OverrideID, ManageParameters.ReturnTypes.NumField1, False, False)))
                 ' Get the override type based on the ICS config for the override
-                If clsParamVar.GetValue(_typConnection, "DWZ_FORM_OVERRIDE", ManageParameters.ReturnTypes.sptParamID, typDWZFormOverride.OverrideID, ManageParameters.ReturnTypes.sptStringField2, False, False).Trim = "" Then
+                If clsParamVar.GetValue(_typConnection, "DWZ_FORM_OVERRIDE", ManageParameters.ReturnTypes.ID, typDWZFormOverride.OverrideID, ManageParameters.ReturnTypes.TextField2, False, False).Trim = "" Then
                     ' where no key value is provided pass the criteria directly to the system for processing
                     If iOverrideType > 0 Then
                         ' Key fields are the comma-separated names, trimmed. A blank list ends the
                         ' override check with no override.
-                        Dim sKeyFields As String = clsParamVar.GetValue(_typConnection, "DWZ_FORM_OVERRIDE", ManageParameters.ReturnTypes.sptParamID, typDWZFormOverride.OverrideID, ManageParameters.ReturnTypes.sptStringField3, False, False)
+                        Dim sKeyFields As String = clsParamVar.GetValue(_typConnection, "DWZ_FORM_OVERRIDE", ManageParameters.ReturnTypes.ID, typDWZFormOverride.OverrideID, ManageParameters.ReturnTypes.TextField3, False, False)
                         If sKeyFields.Trim = "" Then Exit Try
                         ' Explode the Key values for use in building the controls
                         Dim aryKeyFields() As String = sKeyFields.Split(","c)

@@ -73,7 +73,7 @@ Partial Public Class clsImport : Implements IDisposable
                     If _dtImportedData.Columns.Contains("BAS Category") Then
                         newInvoice.BasCategoryID = dr.Item("_BASCategoryID_")
                     End If
-                    newInvoice.Notes = "Imported by " & clsUser.GetUser(_typConnection.chlHandler.UserID).Username
+                    newInvoice.Notes = "Imported by " & ICS_Security.clsUser.GetUser(_typConnection.chlHandler.UserID).Username
                     bHeadProcessed = False
                 End If
 

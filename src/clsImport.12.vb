@@ -44,7 +44,7 @@ Partial Public Class clsImport
 
       ' This decides where the file's invoice text goes: into InvoiceRef when numbers are
       ' generated automatically, otherwise into InvoiceNo.
-      bAutoInvoiceNo = (Val(typDefaultValue.GetValue("AUTO_CREDITORINVOICENO")) = clsYesNoVar.GetValue(Me._typConnection, 1))
+      bAutoInvoiceNo = (Val(typDefaultValue.GetValue("AUTO_CREDITORINVOICENO", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(Me._typConnection, 1))
 
       'Calculate the total invoice amount
       For Each drRow In Me._dtImportedData.Rows
@@ -60,7 +60,7 @@ Partial Public Class clsImport
       ' below.
       ProgressReset(Me._lValidRows)
 
-      lBasCategoryID = Val(typDefaultValue.GetValue("GST_CATEGORY"))
+      lBasCategoryID = Val(typDefaultValue.GetValue("GST_CATEGORY", clsDefaultValueVar.EnumReturnValue.DefaultValue))
 
       ' Leaving here returns False without saving anything. The same holds for the tax and
       ' discount account lookups below.
@@ -91,7 +91,7 @@ Partial Public Class clsImport
         .DueDate = clsDocumentAgeing.GetDueDate(.CreditorID, .InvoiceDate, Me._typConnection)
         .CreditorID = Me._lExtraID1
         .Reference = Me._sExtraText2
-        .DocReferenceTypeID = clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.ManualInvoice, , Me._typConnection)
+        .DocReferenceTypeID = clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.ManualInvoice, ManageParameters.ReturnTypes.ID, Me._typConnection)
         .GrossAmount = decTotalInclusiveValue
         .TaxAmount = decTotalInclusiveGST
         .Discount = 0
@@ -121,7 +121,7 @@ Partial Public Class clsImport
         .EnteredDate = Now
         .EnteredByID = Me._typConnection.chlHandler.UserID
         .LastUpdatedByID = Me._typConnection.chlHandler.UserID
-        .DoNotBackCalcTax = DBConnector.YesNoType.clsNo
+        .DoNotBackCalcTax = DBConnector.YesNoType.No
         .StatusID = clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Entered, Me._typConnection)
         .Notes = "Imported by " & ICS_Security.clsUser.GetUser(Me._typConnection.chlHandler.UserID).Username & " on " & Me._typConnection.mlpProcessor.FormatDate(Now, "DATE_Short") & " using file: " & Me._sFileNameOnly
 
@@ -240,11 +240,11 @@ Partial Public Class clsImport
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
 
-        Case DBConnector.TrueFalseErrorType.Err
+        Case DBConnector.TrueFalseErrorType.Error
           Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
           Return lRecordsUpdated
 
-        Case DBConnector.TrueFalseErrorType.Empty
+        Case DBConnector.TrueFalseErrorType.True
           lRecordsUpdated = 0
 
         Case DBConnector.TrueFalseErrorType.False
@@ -346,17 +346,17 @@ Partial Public Class clsImport
       sSQL += " LEFT JOIN [User] U ON U.ID = RL.UserID " & vbNewLine
       ' This filter on a Param column drops locks that have no matching lock-type row, so the LEFT
       ' JOIN to Param acts as an inner join.
-      sSQL += " WHERE P.NumField1 = " & clsRecordLockVar.EnumLockTypeNum.Fleet & vbNewLine
+      sSQL += " WHERE P.NumField1 = " & eRecordLockType.Fleet & vbNewLine
 
       dsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
 
-        Case DBConnector.TrueFalseErrorType.Err
+        Case DBConnector.TrueFalseErrorType.Error
           Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
           Exit Function
 
-        Case DBConnector.TrueFalseErrorType.Empty
+        Case DBConnector.TrueFalseErrorType.True
           CheckFleetRecordLocks = True
 
         Case DBConnector.TrueFalseErrorType.False

@@ -97,7 +97,7 @@ Partial Public Class clsImport
                             End If
 
                             ' add to the SQL string the next SQL command
-                            sSQL_Main = sSQL_Main & clsPricing.GetSQL_SavePricing(objPricing, _typConnection.chlHandler, _typConnection.prmParameters, False) & vbNewLine
+                            sSQL_Main = sSQL_Main & Pricing.clsPricing.GetSQL_SavePricing(objPricing, _typConnection.chlHandler, _typConnection.prmParameters, False) & vbNewLine
                             lngRecordCount += 1
 
                             If lngRecordCount = 1 Then

@@ -126,7 +126,7 @@ Partial Public Class clsImport
             ' The file value is treated as an ID and converted to the type key.
             If oMaxQtyType IsNot Nothing And TypeOf oMaxQtyType Is Decimal Then
                 Dim lThisPVIDType As Long = Val(oMaxQtyType)
-                eMaxTypeEnum = Val(GetValue(_typConnection, "PRICING_MAX_VALUE_TYPE", ReturnTypes.eID, lThisPVIDType, ReturnTypes.eTypeOfKey, False, False))
+                eMaxTypeEnum = Val(clsParamVar.GetValue(_typConnection, "PRICING_MAX_VALUE_TYPE", ReturnTypes.ID, lThisPVIDType, ReturnTypes.NumField1, False, False))
             End If
             typPP.typEffDate.MaximumQtyTypeEnum = eMaxTypeEnum
             ' Supplier is always 0 for imported pricing.
@@ -208,7 +208,7 @@ Partial Public Class clsImport
                     '------get charge Type ID-----------
                     Dim lChargeTypeID As Long = Val(drThisRow(ThisFld.MapMatrix.ColumnType.WorkingFieldName).ToString)
                     If lChargeTypeID > 0 Then
-                        lPricingCodeID = Val(GetValue(_typConnection, "CHARGE_TYPE_FEATURES", ReturnTypes.eTypeOfKey, lChargeTypeID, ReturnTypes.eValueField, False, False))
+                        lPricingCodeID = Val(clsParamVar.GetValue(_typConnection, "CHARGE_TYPE_FEATURES", ReturnTypes.NumField1, lChargeTypeID, ReturnTypes.NumField1, False, False))
                     End If
                 End If
                 '-----If we have not got a pricing code ID then go back to look for another method-----
@@ -322,7 +322,7 @@ Partial Public Class clsImport
         Dim lTID As Long = 0
         Try
             If lPricingCodeID < 1 Then Exit Function
-            Dim DS As DataSet = GetDataset(_typConnection, "IMPORT_TEMPLATE_LINK_PRICING", 9, lPricingCodeID, False)
+            Dim DS As DataSet = clsParamVar.GetDataset(_typConnection, "IMPORT_TEMPLATE_LINK_PRICING", 9, lPricingCodeID, False)
 
             If DS Is Nothing Then Exit Function
 
@@ -407,6 +407,18 @@ Partial Public Class clsImport
 
         Return bContinue
     End Function
+
+    ''' <summary>
+    ''' The ID of the import template (its IMPORT_TEMPLATE_NAMES row); 0 while none is loaded.
+    ''' </summary>
+    Public Property TemplateID As Long
+        Set(value As Long)
+            _lImportTemplateID = value
+        End Set
+        Get
+            Return _lImportTemplateID
+        End Get
+    End Property
 
     Public Property ImportDestination As enumImportGenDestinationType
         Set(value As enumImportGenDestinationType)
@@ -530,7 +542,7 @@ Partial Public Class clsImport
 
                         Dim gcThis As DevExpress.XtraGrid.Columns.GridColumn = gdvImportedData.Columns.ColumnByFieldName(dtcColumn.ColumnName)
                         If gcThis Is Nothing = False Then
-                            MakeColumnVisible(gdvImportedData, dtcColumn.ColumnName, _typConnection)
+                            clsCommonFunctions.MakeColumnVisible(gdvImportedData, dtcColumn.ColumnName, _typConnection)
                             gcThis.BestFit()
                         End If
                     Next
@@ -543,9 +555,9 @@ Partial Public Class clsImport
                             Or dtcColumn.ColumnName.Equals(_sErrDescColumnName) Then Continue For
 
                         If _lstEssentialColumns.Contains(dtcColumn.ColumnName) Then
-                            MakeColumnVisible(gdvImportedData, dtcColumn.ColumnName, _typConnection)
+                            clsCommonFunctions.MakeColumnVisible(gdvImportedData, dtcColumn.ColumnName, _typConnection)
                         Else
-                            HideColumn(gdvImportedData, dtcColumn.ColumnName, _typConnection)
+                            clsCommonFunctions.HideColumn(gdvImportedData, dtcColumn.ColumnName, _typConnection)
                         End If
                     Next
                 End If
@@ -582,7 +594,7 @@ Partial Public Class clsImport
                         ' properly because we do not know more than one thing is wrong.
                         If _lFirstRowIndexWithError <> -1 Then Continue For
 
-                        MakeColumnVisible(grdImportedData, dtcColumn.Caption, _typConnection, 90, "")
+                        clsCommonFunctions.MakeColumnVisible(grdImportedData, dtcColumn.Caption, _typConnection, 90, "")
                     Next
                 Else
                     For Each dtcColumn As DataColumn In _dtImportedData.Columns
@@ -593,12 +605,12 @@ Partial Public Class clsImport
                             Or dtcColumn.ColumnName.Equals(_sErrDescColumnName) Then Continue For
 
                         If _lstEssentialColumns.Contains(dtcColumn.Caption) Then
-                            MakeColumnVisible(grdImportedData, dtcColumn.Caption, _typConnection, 90, "")
+                            clsCommonFunctions.MakeColumnVisible(grdImportedData, dtcColumn.Caption, _typConnection, 90, "")
                         Else
                             ' Non-essential columns are only hidden when no error row has been
                             ' recorded.
                             If _lFirstRowIndexWithError = -1 Then
-                                HideColumn(grdImportedData, dtcColumn.Caption, _typConnection, "")
+                                clsCommonFunctions.HideColumn(grdImportedData, dtcColumn.Caption, _typConnection, "")
                             End If
                         End If
 
@@ -624,7 +636,7 @@ Partial Public Class clsImport
                 If _bViewWorkingColumns Then
                     For Each sColumn As String In _lstWorkingColumns
                         Dim gcThis As DevExpress.XtraGrid.Columns.GridColumn = gdvImportedData.Columns.ColumnByFieldName(sColumn)
-                        MakeColumnVisible(gdvImportedData, sColumn, _typConnection)
+                        clsCommonFunctions.MakeColumnVisible(gdvImportedData, sColumn, _typConnection)
                         ' BestFit only runs when the grid has the column, but MakeColumnVisible is
                         ' called for every working column.
                         If gcThis Is Nothing = False Then gcThis.BestFit()
@@ -634,7 +646,7 @@ Partial Public Class clsImport
                         ' The error description column is never hidden by this setter, but it is
                         ' shown when working columns are turned on.
                         If sColumn = _sErrDescColumnName Then Continue For
-                        HideColumn(gdvImportedData, sColumn, _typConnection)
+                        clsCommonFunctions.HideColumn(gdvImportedData, sColumn, _typConnection)
                     Next
                 End If
                 SetFormatConditionsAndLegend(gdvImportedData)
@@ -649,14 +661,5 @@ Partial Public Class clsImport
         End Get
     End Property
 
-
-    ''' <summary>
-    ''' For this grid type the flag can only be read.
-    ''' </summary>
-    Public ReadOnly Property ViewWorkingColumns(grdImportedData As DBGrid) As Boolean
-        Get
-            Return _bViewWorkingColumns
-        End Get
-    End Property
 
 End Class

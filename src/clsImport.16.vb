@@ -525,6 +525,7 @@ Partial Public Class clsImport
             Public MainPricingCodePriority As Integer = 0
             Public PricingTableType As enumPricingTableType
             Public ExtraChargeLinks As List(Of ExtraCharge)
+            Public PricingCodeID As Long
 
 
             Public Function Clone() As Object Implements System.ICloneable.Clone
@@ -542,6 +543,8 @@ Partial Public Class clsImport
                 Implements ICloneable
                 Public PricingCodeID As Long
                 Public RestrictiveFilter As String = ""
+                Public SearchValue As String = ""
+                Public IncomingField As IncomingField
                 Public Function Clone() As Object Implements System.ICloneable.Clone
                     Return Me.MemberwiseClone
                 End Function

@@ -62,9 +62,11 @@ Partial Public Class clsImport
         CustomerGroupDesc = 15
         ChargeTypeCode = 16
         ChargeTypeDesc = 17
+        DebtorAddressLink = 18
 
         CreditorCode = 20
         CreditorName = 21
+        CreditorAddressLink = 22
 
         CarrierCode = 25
         CarrierDesc = 26
@@ -91,6 +93,12 @@ Partial Public Class clsImport
         ProductStyleCode = 107
         ProductStyleDesc = 108
         ProductStorageProdGroup = 109
+        Product_Name = 110
+        Product_Package_Description = 111
+        Product_Size = 112
+        EPOS_Description1 = 113
+        EPOS_Description2 = 114
+        EPOS_Description3 = 115
 
         ProductUOMPurchase = 150
         ProductUOMStorage = 155
@@ -319,6 +327,7 @@ Partial Public Class clsImport
         Ratecard_Service = 10008
         Ratecard_Return_Reciprocal = 10009
         Ratecard_Band = 10010
+        Ratecard_Filter_Value = 10011
 
 
     End Enum

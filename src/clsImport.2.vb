@@ -1,5 +1,5 @@
 Imports ICS.ADT
-Imports ICS.Pricing
+Imports Pricing
 
 Partial Public Class clsImport
     Implements IDisposable
@@ -205,7 +205,7 @@ Partial Public Class clsImport
                             ' The parameter gives the ID of the template map whose column holds
                             ' the filter value. Val turns non-numeric text into 0, which then
                             ' matches no map and is reported as not complete.
-                            Dim lFilterValueListID As Long = Val(Sapphire.clsParamVar.GetValue(_typConnection, "IMPORT_MAP_SAPPHIRE_FILTER", ManageParameters.ReturnTypes.NumberType, sLookupValue).ToString)
+                            Dim lFilterValueListID As Long = Val(clsParamVar.GetValue(_typConnection, "IMPORT_MAP_SAPPHIRE_FILTER", ManageParameters.ReturnTypes.NumField1, sLookupValue).ToString)
                             Dim foundRecord As TemplateMap = _TemplateMaps.FirstOrDefault(Function(x) x.ID = lFilterValueListID)
                             If foundRecord Is Nothing Then
                                 AppendErrorDescColumn(drRow, "Special Filter Value column not complete.")

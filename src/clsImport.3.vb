@@ -50,7 +50,7 @@ Partial Public Class clsImport
             Select Case typTemplateMap.ColumnType.Type
                 ' Code-type columns are matched within the row's principal. Val gives 0 for a
                 ' non-numeric match, which filters on PrincipalID = 0.
-                Case = enumImportTemplateColumnType.ProductCode, enumImportTemplateColumnType.UOM, enumImportTemplateColumnType.ProdScanType_In
+                Case = enumImportTemplateColumnType.ProductCode, enumImportTemplateColumnType.UnitOfMeasureCode, enumImportTemplateColumnType.ProdScanType_In
                     GetTemplateEntry(enumImportTemplateColumnType.PrincipalCode, True)
                     Dim oPrinMatch As Object = GetMatchedValueFromColumnType(drRow, enumImportTemplateColumnType.PrincipalCode, True)
                     If oPrinMatch Is Nothing = False Then
@@ -233,10 +233,10 @@ Partial Public Class clsImport
 
             Dim iID As Long
             If bMatchByDescription = True Then
-                iID = Val(_typConnection.prmParameters.GetParamID(sMappingParamName, ManageParameters.SearchParam_Types.ExactDescriptionSearch, _
+                iID = Val(_typConnection.prmParameters.GetParamID(sMappingParamName, ManageParameters.SearchParam_Types.Description, _
                                               drRow(sImportedFieldName).ToString, ManageParameters.SearchParam_SortByTypes.Value))
             Else
-                iID = Val(_typConnection.prmParameters.GetParamID(sMappingParamName, ManageParameters.SearchParam_Types.ExactValueSearch, _
+                iID = Val(_typConnection.prmParameters.GetParamID(sMappingParamName, ManageParameters.SearchParam_Types.Code, _
                                               drRow(sImportedFieldName).ToString, ManageParameters.SearchParam_SortByTypes.Value))
             End If
 

@@ -211,16 +211,16 @@ Partial Public Class clsImport
                 ' A lookup result of 2 for the scan type marks it as not allowed when the product
                 ' is serialised. Each of the four scan types is checked on its own, so one row can
                 ' collect up to four messages.
-                If clsParamVar.GetEnum(_typConnection, "PRODUCT_SCAN_TYPE", iScanTypeIn, ManageParameters.ReturnTypes.ByDescription, False) = 2 Then
+                If clsParamVar.GetEnum(_typConnection, "PRODUCT_SCAN_TYPE", iScanTypeIn, ManageParameters.ReturnTypes.NumField1, False) = 2 Then
                     AppendErrorDescColumn(drRow, incScantype.MapMatrix.InColumnName.ToString & " '" & sScanTypeIn & "' not valid for serialised products")
                 End If
-                If clsParamVar.GetEnum(_typConnection, "PRODUCT_SCAN_TYPE", iScanTypeOut, ManageParameters.ReturnTypes.ByDescription, False) = 2 Then
+                If clsParamVar.GetEnum(_typConnection, "PRODUCT_SCAN_TYPE", iScanTypeOut, ManageParameters.ReturnTypes.NumField1, False) = 2 Then
                     AppendErrorDescColumn(drRow, incScanTypeOut.MapMatrix.InColumnName.ToString & " '" & sScanTypeOut & "' not valid for serialised products")
                 End If
-                If clsParamVar.GetEnum(_typConnection, "PRODUCT_SCAN_TYPE", iScanTypeMvt, ManageParameters.ReturnTypes.ByDescription, False) = 2 Then
+                If clsParamVar.GetEnum(_typConnection, "PRODUCT_SCAN_TYPE", iScanTypeMvt, ManageParameters.ReturnTypes.NumField1, False) = 2 Then
                     AppendErrorDescColumn(drRow, incScanTypeMvt.MapMatrix.InColumnName.ToString & " '" & sScanTypeMvt & "' not valid for serialised products")
                 End If
-                If clsParamVar.GetEnum(_typConnection, "PRODUCT_SCAN_TYPE", iScanTypeCount, ManageParameters.ReturnTypes.ByDescription, False) = 2 Then
+                If clsParamVar.GetEnum(_typConnection, "PRODUCT_SCAN_TYPE", iScanTypeCount, ManageParameters.ReturnTypes.NumField1, False) = 2 Then
                     AppendErrorDescColumn(drRow, incScanTypeCount.MapMatrix.InColumnName.ToString & " '" & sScanTypeCount & "' not valid for serialised products")
                 End If
             End If

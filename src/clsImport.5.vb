@@ -46,7 +46,7 @@ Partial Public Class clsImport
             End If
 
             ' Check the name it's not in the DB
-            If clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_NAMES", ReturnTypes.TextField, sNewTemplateCode, ReturnTypes.Code) <> "" Then Exit Function
+            If clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_NAMES", ReturnTypes.Code, sNewTemplateCode, ReturnTypes.Code) <> "" Then Exit Function
 
             Dim lPriority As Long
 
@@ -57,7 +57,7 @@ Partial Public Class clsImport
 
             ' Reads the current template's Numfield by its ID; Val turns a blank or
             ' non-numeric value into 0, so the copy then gets priority 0.
-            lPriority = CLng(Val(clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_NAMES", ReturnTypes.Code, CObj(TemplateID), ReturnTypes.Numfield).ToString))
+            lPriority = CLng(Val(clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_NAMES", ReturnTypes.Code, CObj(TemplateID), ReturnTypes.NumField1).ToString))
 
             ' Write first param IMPORT_TEMPLATE_NAMES
             sSQL = " SELECT * FROM "
@@ -107,7 +107,7 @@ Partial Public Class clsImport
                 sCode = CStr(rowField.Item("Code"))
 
                 '  Keep looping until we have found a free slot
-                While Val(clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_FIELDS", ReturnTypes.TextField, sCode, ReturnTypes.Code).ToString) > 0
+                While Val(clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_FIELDS", ReturnTypes.Code, sCode, ReturnTypes.Code).ToString) > 0
                     iCounter += 1
                     sCode = CStr(rowField.Item("Code") & iCounter.ToString)
                 End While
@@ -139,7 +139,7 @@ Partial Public Class clsImport
                     sCode = CStr(rowOrder.Item("Code"))
 
                     '  Keep looping until we have found a free slot
-                    While Val(clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_ORDER", ReturnTypes.TextField, sCode, ReturnTypes.Code).ToString) > 0
+                    While Val(clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_ORDER", ReturnTypes.Code, sCode, ReturnTypes.Code).ToString) > 0
                         iCounter += 1
                         sCode = CStr(rowOrder.Item("Code") & iCounter.ToString)
                     End While
@@ -172,7 +172,7 @@ Partial Public Class clsImport
                     sCode = CStr(rowOrder.Item("Code"))
 
                     '  Keep looping until we have found a free slot
-                    While Val(clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_LINK_PRICING", ReturnTypes.TextField, sCode, ReturnTypes.Code).ToString) > 0
+                    While Val(clsParamVar.GetValue(_typConnection, "IMPORT_TEMPLATE_LINK_PRICING", ReturnTypes.Code, sCode, ReturnTypes.Code).ToString) > 0
                         iCounter += 1
                         sCode = CStr(rowOrder.Item("Code") & iCounter.ToString)
                     End While

@@ -220,12 +220,12 @@ Partial Public Class clsImport
                                 prmNew.FlagField2 = 1
                                 prmNew.NumField1 = lTemplateID
                                 prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                    __typConnection:=_typConnection,
-                                    __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                    __enumReturnType:=ReturnTypes.NumField1,
-                                    __objValue:=enumImportTemplateColumnType.EffectiveDate,
-                                    __enumValueReturnType:=ReturnTypes.ID,
-                                     __booAllTemplates:=False))
+                                    typConnection:=_typConnection,
+                                    sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                    eSearchField:=ReturnTypes.NumField1,
+                                    objSearchValue:=enumImportTemplateColumnType.EffectiveDate,
+                                    eReturnField:=ReturnTypes.ID,
+                                     bForceReloadParam:=False))
                                 ' NumField8 and NumField9 are filled by the same lookup, the
                                 ' IMPORT_INTO_DIRECT_VALUES row whose code is ED.EffectiveDate.
                                 prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
@@ -251,12 +251,12 @@ Partial Public Class clsImport
                                 prmNew.FlagField2 = 0
                                 prmNew.NumField1 = lTemplateID
                                 prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                    __typConnection:=_typConnection,
-                                    __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                    __enumReturnType:=ReturnTypes.NumField1,
-                                    __objValue:=enumImportTemplateColumnType.ExpiryDate,
-                                    __enumValueReturnType:=ReturnTypes.ID,
-                                     __booAllTemplates:=False))
+                                    typConnection:=_typConnection,
+                                    sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                    eSearchField:=ReturnTypes.NumField1,
+                                    objSearchValue:=enumImportTemplateColumnType.ExpiryDate,
+                                    eReturnField:=ReturnTypes.ID,
+                                     bForceReloadParam:=False))
                                 prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
                                                                             "IMPORT_INTO_DIRECT_VALUES",
                                                                             ReturnTypes.Code,
@@ -278,12 +278,12 @@ Partial Public Class clsImport
                                 prmNew.FlagField2 = 0
                                 prmNew.NumField1 = lTemplateID
                                 prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                    __typConnection:=_typConnection,
-                                    __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                    __enumReturnType:=ReturnTypes.NumField1,
-                                    __objValue:=enumImportTemplateColumnType.ReviewDate,
-                                    __enumValueReturnType:=ReturnTypes.ID,
-                                     __booAllTemplates:=False))
+                                    typConnection:=_typConnection,
+                                    sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                    eSearchField:=ReturnTypes.NumField1,
+                                    objSearchValue:=enumImportTemplateColumnType.ReviewDate,
+                                    eReturnField:=ReturnTypes.ID,
+                                     bForceReloadParam:=False))
                                 prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
                                                                             "IMPORT_INTO_DIRECT_VALUES",
                                                                             ReturnTypes.Code,
@@ -305,19 +305,19 @@ Partial Public Class clsImport
                                 prmNew.FlagField2 = 0
                                 prmNew.NumField1 = lTemplateID
                                 prmNew.NumField2 = Val(clsParamVar.GetValue(
-                                    __typConnection:=_typConnection,
-                                    __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                    __enumReturnType:=ReturnTypes.NumField1,
-                                    __objValue:=enumImportTemplateColumnType.MaximumQtyType,
-                                    __enumValueReturnType:=ReturnTypes.NumField2,
-                                     __booAllTemplates:=False))
+                                    typConnection:=_typConnection,
+                                    sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                    eSearchField:=ReturnTypes.NumField1,
+                                    objSearchValue:=enumImportTemplateColumnType.MaximumQtyType,
+                                    eReturnField:=ReturnTypes.NumField2,
+                                     bForceReloadParam:=False))
                                 prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                    __typConnection:=_typConnection,
-                                    __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                    __enumReturnType:=ReturnTypes.NumField1,
-                                    __objValue:=enumImportTemplateColumnType.MaximumQtyType,
-                                    __enumValueReturnType:=ReturnTypes.ID,
-                                     __booAllTemplates:=False))
+                                    typConnection:=_typConnection,
+                                    sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                    eSearchField:=ReturnTypes.NumField1,
+                                    objSearchValue:=enumImportTemplateColumnType.MaximumQtyType,
+                                    eReturnField:=ReturnTypes.ID,
+                                     bForceReloadParam:=False))
                                 prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
                                                                             "IMPORT_INTO_DIRECT_VALUES",
                                                                             ReturnTypes.Code,
@@ -339,12 +339,12 @@ Partial Public Class clsImport
                                 prmNew.FlagField2 = 0
                                 prmNew.NumField1 = lTemplateID
                                 prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                    __typConnection:=_typConnection,
-                                    __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                    __enumReturnType:=ReturnTypes.NumField1,
-                                    __objValue:=enumImportTemplateColumnType.MaximumQty,
-                                    __enumValueReturnType:=ReturnTypes.ID,
-                                     __booAllTemplates:=False))
+                                    typConnection:=_typConnection,
+                                    sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                    eSearchField:=ReturnTypes.NumField1,
+                                    objSearchValue:=enumImportTemplateColumnType.MaximumQty,
+                                    eReturnField:=ReturnTypes.ID,
+                                     bForceReloadParam:=False))
                                 prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
                                                                             "IMPORT_INTO_DIRECT_VALUES",
                                                                             ReturnTypes.Code,
@@ -367,12 +367,12 @@ Partial Public Class clsImport
                                     prmNew.FlagField2 = 0
                                     prmNew.NumField1 = lTemplateID
                                     prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                        __typConnection:=_typConnection,
-                                        __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                        __enumReturnType:=ReturnTypes.NumField1,
-                                        __objValue:=enumImportTemplateColumnType.MinimumCharge,
-                                        __enumValueReturnType:=ReturnTypes.ID,
-                                        __booAllTemplates:=False))
+                                        typConnection:=_typConnection,
+                                        sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                        eSearchField:=ReturnTypes.NumField1,
+                                        objSearchValue:=enumImportTemplateColumnType.MinimumCharge,
+                                        eReturnField:=ReturnTypes.ID,
+                                        bForceReloadParam:=False))
                                     prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
                                                                                 "IMPORT_INTO_DIRECT_VALUES",
                                                                                 ReturnTypes.Code,
@@ -401,12 +401,12 @@ Partial Public Class clsImport
                                     prmNew.FlagField2 = 1
                                     prmNew.NumField1 = lTemplateID
                                     prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                        __typConnection:=_typConnection,
-                                        __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                        __enumReturnType:=ReturnTypes.NumField1,
-                                        __objValue:=enumImportTemplateColumnType.QtyBreakNumericFrom,
-                                        __enumValueReturnType:=ReturnTypes.ID,
-                                        __booAllTemplates:=False))
+                                        typConnection:=_typConnection,
+                                        sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                        eSearchField:=ReturnTypes.NumField1,
+                                        objSearchValue:=enumImportTemplateColumnType.QtyBreakNumericFrom,
+                                        eReturnField:=ReturnTypes.ID,
+                                        bForceReloadParam:=False))
                                     ' Quantity break rows set only NumField8, from the QB codes.
                                     ' NumField9 is left unset on these rows.
                                     prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
@@ -426,12 +426,12 @@ Partial Public Class clsImport
                                     prmNew.FlagField2 = 1
                                     prmNew.NumField1 = lTemplateID
                                     prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                        __typConnection:=_typConnection,
-                                        __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                        __enumReturnType:=ReturnTypes.NumField1,
-                                        __objValue:=enumImportTemplateColumnType.QtyBreakNumericTo,
-                                        __enumValueReturnType:=ReturnTypes.ID,
-                                        __booAllTemplates:=False))
+                                        typConnection:=_typConnection,
+                                        sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                        eSearchField:=ReturnTypes.NumField1,
+                                        objSearchValue:=enumImportTemplateColumnType.QtyBreakNumericTo,
+                                        eReturnField:=ReturnTypes.ID,
+                                        bForceReloadParam:=False))
                                     prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
                                                                                 "IMPORT_INTO_DIRECT_VALUES",
                                                                                 ReturnTypes.Code,
@@ -449,12 +449,12 @@ Partial Public Class clsImport
                                     prmNew.FlagField2 = 1
                                     prmNew.NumField1 = lTemplateID
                                     prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                        __typConnection:=_typConnection,
-                                        __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                        __enumReturnType:=ReturnTypes.NumField1,
-                                        __objValue:=enumImportTemplateColumnType.Rate_Per_Unit,
-                                        __enumValueReturnType:=ReturnTypes.ID,
-                                         __booAllTemplates:=False))
+                                        typConnection:=_typConnection,
+                                        sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                        eSearchField:=ReturnTypes.NumField1,
+                                        objSearchValue:=enumImportTemplateColumnType.Rate_Per_Unit,
+                                        eReturnField:=ReturnTypes.ID,
+                                         bForceReloadParam:=False))
                                     prmNew.NumField8 = Val(clsParamVar.GetValue(_typConnection,
                                                                                 "IMPORT_INTO_DIRECT_VALUES",
                                                                                 ReturnTypes.Code,
@@ -481,12 +481,12 @@ Partial Public Class clsImport
                                 prmNew.FlagField2 = 1
                                 prmNew.NumField1 = lTemplateID
                                 prmNew.NumField3 = Val(clsParamVar.GetValue(
-                                    __typConnection:=_typConnection,
-                                    __strCode:="IMPORT_TEMPLATE_COLUMN_TYPE",
-                                    __enumReturnType:=ReturnTypes.NumField1,
-                                    __objValue:=enumImportTemplateColumnType.Rate_Fixed_Price,
-                                    __enumValueReturnType:=ReturnTypes.ID,
-                                     __booAllTemplates:=False))
+                                    typConnection:=_typConnection,
+                                    sParamName:="IMPORT_TEMPLATE_COLUMN_TYPE",
+                                    eSearchField:=ReturnTypes.NumField1,
+                                    objSearchValue:=enumImportTemplateColumnType.Rate_Fixed_Price,
+                                    eReturnField:=ReturnTypes.ID,
+                                     bForceReloadParam:=False))
                                 ' The fixed value row takes NumField8 from QB.FixedValue and
                                 ' NumField9 from ED.FixedValue. The date and max qty rows use one
                                 ' code for both slots.

@@ -93,7 +93,7 @@ Partial Public Class clsImport
             Dim iTry As Integer = 0
             ' Val turns an empty or non-numeric lookup result into 0, which ends the loop. A
             ' candidate counts as taken only while the lookup yields a positive number.
-            Do While Val(GetValue(_typConnection, sParamName, ManageParameters.ReturnTypes.ParamID, GetUniqueParamCode).ToString) > 0
+            Do While Val(clsParamVar.GetValue(_typConnection, sParamName, ManageParameters.ReturnTypes.Code, GetUniqueParamCode).ToString) > 0
                 iTry = iTry + 1
                 ' The suffix is always added to the original code, not the last candidate, and has
                 ' no padding. If "CreditorX" and "CreditorX1" exist, the result is "CreditorX2".
@@ -127,7 +127,7 @@ Partial Public Class clsImport
             Dim iTry As Integer = 0
             ' Each pass does one lookup of the current candidate. The loop stops only when the
             ' lookup value converts by Val to zero or less.
-            Do While Val(GetValue(_typConnection, sParamName, ManageParameters.ReturnTypes.ParamDesc, GetUniqueParamDesc).ToString) > 0
+            Do While Val(clsParamVar.GetValue(_typConnection, sParamName, ManageParameters.ReturnTypes.Description, GetUniqueParamDesc).ToString) > 0
                 iTry = iTry + 1
                 ' A space goes before the counter. If "CreditorX" and "CreditorX 1" are both
                 ' found, the result is "CreditorX 2".

@@ -1,5 +1,5 @@
 Imports System.IO
-Imports DBConnector.clsDBConnector
+Imports DBConnector
 Imports DBConnector.clsDataTypes
 Imports CentralHandlerLibrary
 Imports CommonLibrary.clsGeneralFunction
@@ -92,14 +92,14 @@ Partial Public Class clsImport
                             ' 0 marks a new record unless a saved unit for this product is
                             ' found below.
                             .ID = 0
-                            .Active = YesNoType.Y
+                            .Active = YesNoType.Yes
                             ' For a product that is not yet saved this is 0.
                             .ProductID = typProduct.ID
                             .UOMID = lngThisUOMID
                             ' Default description from the unit-of-measure parameters. The
                             ' template description columns below are read afterwards, so
                             ' anything they write replaces it.
-                            .Description = clsParamVar.GetValue(_typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.UnitOfMeasureCode, lngThisUOMID, ManageParameters.ReturnTypes.UnitOfMeasureDescription, False, False)
+                            .Description = clsParamVar.GetValue(_typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, lngThisUOMID, ManageParameters.ReturnTypes.Description, False, False)
 
                             ' Destination defaults: a stock product has no principal (-1) and
                             ' is saleable, while a warehouse product takes the product's
@@ -108,10 +108,10 @@ Partial Public Class clsImport
                             Select Case _eThisImportDestination
                                 Case enumImportGenDestinationType.IMS_Product
                                     .PrincipalID = -1
-                                    .Saleable = YesNoType.Y
+                                    .Saleable = YesNoType.Yes
                                 Case enumImportGenDestinationType.WMS_Product
                                     .PrincipalID = typProduct.PrincipalID
-                                    .Saleable = YesNoType.N
+                                    .Saleable = YesNoType.No
                             End Select
 
                             Select Case intUOMLine
@@ -134,7 +134,7 @@ Partial Public Class clsImport
                                     SetValueToDatabaseField(.Saleable, drRow.Row, enumImportTemplateColumnType.ProdSaleable, True)
 
                                     ' Makes no sense at all to have this coming off a csv,xml or xls import file.
-                                    If _eThisImportDestination = enumImportGenDestinationType.IMS_Product Then .Saleable = YesNoType.Y
+                                    If _eThisImportDestination = enumImportGenDestinationType.IMS_Product Then .Saleable = YesNoType.Yes
 
                                     SetValueToDatabaseField(.ListPrice, drRow.Row, enumImportTemplateColumnType.ProdListPrice, True)
                                     SetValueToDatabaseField(.ListPriceDate, drRow.Row, enumImportTemplateColumnType.ProdListPriceDate, True)

@@ -263,7 +263,7 @@ Partial Public Class clsImport
     Private Function GetValueFromColumnType(ByVal drRow As DataRow, ByVal eFindColumn As enumImportTemplateColumnType) As String
         Dim sReturn As String = String.Empty
         Try
-            If eFindColumn = enumImportTemplateColumnType.NotAssigned Then Return sReturn
+            If eFindColumn = enumImportTemplateColumnType.Unknown Then Return sReturn
             'Cycle all incoming fields until we find a field we are searching for
             For Each imField In _lstInFields
                 If imField.MapMatrix IsNot Nothing Then
@@ -317,7 +317,7 @@ Partial Public Class clsImport
         Dim oReturn As Object = Nothing
         Try
             Dim eTwin As enumImportTemplateColumnType
-            If eFindColumn = enumImportTemplateColumnType.NotAssigned Then Return oReturn
+            If eFindColumn = enumImportTemplateColumnType.Unknown Then Return oReturn
             'Cycle all incoming fields until we find a field we are searching for
             For Each imField In _lstInFields
                 If imField.MapMatrix IsNot Nothing Then

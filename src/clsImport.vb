@@ -156,7 +156,7 @@ Partial Public Class clsImport
 
                                     If typFieldInfo.MapMatrix.Pricing IsNot Nothing AndAlso typFieldInfo.MapMatrix.Pricing.ExtraChargeLinks IsNot Nothing Then
                                         Select Case typFieldInfo.MapMatrix.ColumnType.Type
-                                            Case enumImportTemplateColumnType.ColumnType_ExtraChargeTypeCode, enumImportTemplateColumnType.ColumnType_ExtraChargeDescription
+                                            Case enumImportTemplateColumnType.ChargeTypeCode, enumImportTemplateColumnType.ChargeTypeDesc
                                                 If typFieldInfo.MapMatrix.Pricing.ExtraChargeLinks.Where(Function(x) x.SearchValue = drRow.Field(Of String)(typFieldInfo.MapMatrix.InColumnName)).Count > 0 Then
                                                     bPhantomWasUsed = True
                                                 End If

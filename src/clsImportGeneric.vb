@@ -605,7 +605,7 @@ Partial Public Class clsImport
             End If
 
             ' Visibility is applied after binding, because hiding needs the bound columns.
-            ShowAllFileColumns(grdImportedData) = bShowAllFileColumns
+            ViewAllFileColumns(grdImportedData) = bShowAllFileColumns
             ViewWorkingColumns(grdImportedData) = bShowWorkingColumns
 
         Catch ex As Exception

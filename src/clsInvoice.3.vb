@@ -30,9 +30,9 @@ Partial Public Class clsInvoice
                sSQL_Cr_Transaction = ""
                '#########Set the financial Statuses
                If _lSalesOrdPricedStatusID = 0 Then
-                   _lSalesOrdPricedStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.Param_Financial_Status_Sales_Order, cls_WMS_Status.SalesOrderFinancialStatus.InvoiceRaisedForSalesOrder, ManageParameters.SearchParam_SortByTypes.SortByInteger))
-                   _lSalesOrdCancelledFinStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.Param_Financial_Status_Sales_Order, cls_WMS_Status.SalesOrderFinancialStatus.Cancelled, ManageParameters.SearchParam_SortByTypes.SortByInteger))
-                   _lSalesOrdCancelledPhysStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.Param_Financial_Status_Sales_Order, cls_WMS_Status.SalesOrderOperationalStatus.CancelledDespatch, ManageParameters.SearchParam_SortByTypes.SortByInteger))
+                   _lSalesOrdPricedStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.NumField1, cls_WMS_Status.SalesOrderFinancialStatus.InvoiceRaisedForSalesOrder, ManageParameters.SearchParam_SortByTypes.ID))
+                   _lSalesOrdCancelledFinStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.NumField1, cls_WMS_Status.SalesOrderFinancialStatus.Cancelled, ManageParameters.SearchParam_SortByTypes.ID))
+                   _lSalesOrdCancelledPhysStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.NumField1, cls_WMS_Status.SalesOrderOperationalStatus.CancelledDespatch, ManageParameters.SearchParam_SortByTypes.ID))
                End If
 
                ' Only credit notes are checked for returned stock. A plain invoice never produces
@@ -49,10 +49,10 @@ Partial Public Class clsInvoice
                    dsInvoice = typConnection.dbcConnector.GetDataSet(sSQL_Cr_Transaction)
                    ' Only the first row is read. If none is found, bCreditStock stays False and
                    ' lSalesOrderID stays 0, so the invoice is unlinked with no stock reversal.
-                   If typConnection.dbcConnector.DatasetIsEmpty(dsInvoice) = DBConnector.TrueFalseErrorType.TorF_DatasetIsNotEmpty Then
+                   If typConnection.dbcConnector.DatasetIsEmpty(dsInvoice) = DBConnector.TrueFalseErrorType.False Then
                        ' CreditStock is held as a YesNoType value, not a boolean, so it is
                        ' compared with NType_Yes.
-                       bCreditStock = (dsInvoice.Tables(0).Rows(0).Item("CreditStock") = DBConnector.YesNoType.NType_Yes)
+                       bCreditStock = (dsInvoice.Tables(0).Rows(0).Item("CreditStock") = DBConnector.YesNoType.Yes)
                        lSalesOrderID = dsInvoice.Tables(0).Rows(0).Item("ID")
                    End If
                End If
@@ -94,7 +94,7 @@ Partial Public Class clsInvoice
                If bCreditStock = True Then
                    'There have been no lines in manufacture so here we want to check for credit transactions already posted and then void them out
                    'NOTE THERE CAN BE NESTED REMAKES to replace a single stock item into multiples so we need to grab all transactions referenced by the sales order - NOT just the original item on the invoice.
-                   sWhere = " WHERE TransactionType = " & cls_WMS_StockTransaction.WMS_Transaction_Types.Credit_Good_Return & " AND ReferenceID = " & lSalesOrderID
+                   sWhere = " WHERE TransactionType = " & StockTransType.STOCKRETURN & " AND ReferenceID = " & lSalesOrderID
                    ' The filter is by sales order, not by invoice line, so every
                    ' credit-good-return transaction posted against the order is reversed.
                    sSQL_Cr_Transaction = clsStockTransaction.GetSQL_WMS_StockTransaction(typConnection, sWhere)
@@ -152,7 +152,7 @@ Partial Public Class clsInvoice
                If _lPurchaseCreditPricedStatusID = 0 Then
                    ' This is cached the same way as the sales order IDs. Zero means not loaded,
                    ' and a failed lookup is retried on the next call.
-                   _lPurchaseCreditPricedStatusID = Val(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_FIN_STATUS", ManageParameters.SearchParam_Types.Param_Financial_Status_Sales_Order, cls_WMS_Status.PurchaseCreditFinancialStatus.InvoiceRaisedForPurchaseCredit, ManageParameters.SearchParam_SortByTypes.SortByInteger))
+                   _lPurchaseCreditPricedStatusID = Val(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, cls_WMS_Status.PurchaseCreditFinancialStatus.InvoiceRaisedForPurchaseCredit, ManageParameters.SearchParam_SortByTypes.ID))
                End If
 
                'OK, set the purchase credit into the correct index
@@ -280,7 +280,7 @@ Partial Public Class clsInvoice
                sSQL &= "   WHERE [InvoiceHeaderID] = " & lOldInvoiceID & vbNewLine
                ' NumField7 restricts the lines to customer orders, so a line whose NumField1
                ' points at a different document type is not matched here.
-               sSQL &= " AND NumField7 = " & clsWMS_Variables.CreditTransaction_Types.CustomerOrder & vbNewLine
+               sSQL &= " AND NumField7 = " & eWMS_DocumentType.CustomerOrder & vbNewLine
                sSQL &= " ) AS [Invoice] " & vbNewLine
                sSQL &= " INNER JOIN [CustomerOrder] ON [Invoice].NumField1 = CustomerOrder.[ID] " & vbNewLine
 
@@ -310,7 +310,7 @@ Partial Public Class clsInvoice
                sSQL &= "   FROM [FMS_InvoiceLines] " & vbNewLine
                sSQL &= "   WHERE [InvoiceHeaderID] = " & lOldInvoiceID & vbNewLine
                ' Only lines typed as receipts are matched against StockOrder IDs.
-               sSQL &= "   AND NumField7 = " & clsWMS_Variables.CreditTransaction_Types.Receipt & vbNewLine
+               sSQL &= "   AND NumField7 = " & eWMS_DocumentType.StockReceipt & vbNewLine
                sSQL &= " ) AS [Invoice] " & vbNewLine
                sSQL &= " INNER JOIN [StockOrder] ON [Invoice].NumField1 = StockOrder.[ID] " & vbNewLine
 
@@ -340,7 +340,7 @@ Partial Public Class clsInvoice
                sSQL &= "   FROM [FMS_InvoiceLines] " & vbNewLine
                sSQL &= "   WHERE [InvoiceHeaderID] = " & lOldInvoiceID & vbNewLine
                ' Only lines typed as service charges are matched against WMS_ServiceCharge IDs.
-               sSQL &= "   AND NumField7 = " & clsWMS_Variables.CreditTransaction_Types.ServiceCharge & vbNewLine
+               sSQL &= "   AND NumField7 = " & eWMS_DocumentType.ServiceCharge & vbNewLine
                sSQL &= " ) AS [Invoice] " & vbNewLine
                sSQL &= " INNER JOIN [WMS_ServiceCharge] ON [Invoice].NumField1 = WMS_ServiceCharge.[ID] " & vbNewLine
 
@@ -370,7 +370,7 @@ Partial Public Class clsInvoice
                sSQL &= "   FROM [FMS_InvoiceLines] " & vbNewLine
                sSQL &= "   WHERE [InvoiceHeaderID] = " & lOldInvoiceID & vbNewLine
                ' Only lines typed as service credits are matched against WMS_ServiceCredit IDs.
-               sSQL &= "   AND NumField7 = " & clsWMS_Variables.CreditTransaction_Types.ServiceCredit & vbNewLine
+               sSQL &= "   AND NumField7 = " & eWMS_DocumentType.ServiceCredit & vbNewLine
                sSQL &= " ) AS [Invoice] " & vbNewLine
                sSQL &= " INNER JOIN [WMS_ServiceCredit] ON [Invoice].NumField1 = WMS_ServiceCredit.[ID] " & vbNewLine
 
@@ -434,7 +434,7 @@ Partial Public Class clsInvoice
                sSQL &= "   WHERE " & vbNewLine
                sSQL &= "   [ID] = " & lOldInvoiceID & vbNewLine
                ' The header's NumField4 must name a customer order, or nothing is updated.
-               sSQL &= " AND NumField4 = " & clsWMS_Variables.CreditTransaction_Types.CustomerOrder & vbNewLine
+               sSQL &= " AND NumField4 = " & eWMS_DocumentType.CustomerOrder & vbNewLine
                sSQL &= " ) AS [Invoice] " & vbNewLine
                sSQL &= " INNER JOIN [CustomerOrder] ON [Invoice].NumField1 = CustomerOrder.[ID] " & vbNewLine
 
@@ -464,7 +464,7 @@ Partial Public Class clsInvoice
                sSQL &= "   FROM [FMS_InvoiceHeader] " & vbNewLine
                sSQL &= "   WHERE [ID] = " & lOldInvoiceID & vbNewLine
                ' The header's NumField4 must name a receipt, or nothing is updated.
-               sSQL &= "   AND NumField4 = " & clsWMS_Variables.CreditTransaction_Types.Receipt & vbNewLine
+               sSQL &= "   AND NumField4 = " & eWMS_DocumentType.StockReceipt & vbNewLine
                sSQL &= " ) AS [Invoice] " & vbNewLine
                sSQL &= " INNER JOIN [StockOrder] ON [Invoice].NumField1 = StockOrder.[ID] " & vbNewLine
 
@@ -494,7 +494,7 @@ Partial Public Class clsInvoice
                sSQL &= "   FROM [FMS_InvoiceHeader] " & vbNewLine
                sSQL &= "   WHERE [ID] = " & lOldInvoiceID & vbNewLine
                ' The header's NumField4 must name a service charge, or nothing is updated.
-               sSQL &= "   AND NumField4 = " & clsWMS_Variables.CreditTransaction_Types.ServiceCharge & vbNewLine
+               sSQL &= "   AND NumField4 = " & eWMS_DocumentType.ServiceCharge & vbNewLine
                sSQL &= " ) AS [Invoice] " & vbNewLine
                sSQL &= " INNER JOIN [WMS_ServiceCharge] ON [Invoice].NumField1 = WMS_ServiceCharge.[ID] " & vbNewLine
 
@@ -524,7 +524,7 @@ Partial Public Class clsInvoice
                sSQL &= "   FROM [FMS_InvoiceHeader] " & vbNewLine
                sSQL &= "   WHERE [ID] = " & lOldInvoiceID & vbNewLine
                ' The header's NumField4 must name a service credit, or nothing is updated.
-               sSQL &= "   AND NumField4 = " & clsWMS_Variables.CreditTransaction_Types.ServiceCredit & vbNewLine
+               sSQL &= "   AND NumField4 = " & eWMS_DocumentType.ServiceCredit & vbNewLine
                sSQL &= " ) AS [Invoice] " & vbNewLine
                sSQL &= " INNER JOIN [WMS_ServiceCredit] ON [Invoice].NumField1 = WMS_ServiceCredit.[ID] " & vbNewLine
 

@@ -173,7 +173,7 @@ Partial Public Class clsInvoice
 				' the ID of the Yes value.
 				If Val(_typDebtorDefaults.GetValue( _
 				"TRADEDEBTOR_BY_CUSTGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, _
-				YesNoType.Parameters, ManageParameters.ReturnTypes.ID)) Then
+				YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
 
 					Dim lCustomerGrpID As Long = 0
 					lCustomerGrpID = GetCustomerGroup( _
@@ -278,16 +278,16 @@ Partial Public Class clsInvoice
 			error_Renamed = typConnection.dbcConnector.DatasetIsEmpty(dstSelect)
 
 			Select Case error_Renamed
-				Case DBConnector.TrueFalseErrorType.Error_Renamed
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
 					typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
-				Case DBConnector.TrueFalseErrorType.False_Renamed
+				Case DBConnector.TrueFalseErrorType.False
 
 					rowMain = dstSelect.Tables(0).Rows(0)
 					GetCustomerGroup = rowMain("CustomGroupID")
 
-				Case DBConnector.TrueFalseErrorType.True_Renamed
+				Case DBConnector.TrueFalseErrorType.True
 
 			End Select
 
@@ -407,18 +407,18 @@ Partial Public Class clsInvoice
 			error_Renamed = typPricingCode.SearchPricingValues(typPricingSearch, False, True, False)
 
 			Select Case error_Renamed
-				Case TrueFalseErrorType.Error_Renamed
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
 					typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 					typConnection.dbcConnector.ClearErrorException()
 					Return False
 
 				' No pricing match gives False, with the fee left at 0.
-				Case TrueFalseErrorType.False_Renamed
+				Case TrueFalseErrorType.False
 
 					Return False
 
-				Case TrueFalseErrorType.True_Renamed
+				Case TrueFalseErrorType.True
 
 					' True is returned even when the fixed value is 0.
 					decInvoiceAdminFee = typPricingSearch.FixedValue
@@ -490,17 +490,17 @@ Partial Public Class clsInvoice
 			error_Renamed = typPricingCode.SearchPricingValues(typPricingSearch, False, True, False)
 
 			Select Case error_Renamed
-				Case DBConnector.TrueFalseErrorType.Error_Renamed
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
 					typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 					typConnection.dbcConnector.ClearErrorException()
 					Return False
 
-				Case DBConnector.TrueFalseErrorType.False_Renamed
+				Case DBConnector.TrueFalseErrorType.False
 
 					Return False
 
-				Case DBConnector.TrueFalseErrorType.True_Renamed
+				Case DBConnector.TrueFalseErrorType.True
 
 					decInvoiceAdminFee = typPricingSearch.FixedValue
 
@@ -559,17 +559,17 @@ Partial Public Class clsInvoice
 			Dim error_Renamed As DBConnector.TrueFalseErrorType = typPricingCode.SearchPricingValues(typPricingSearch, False, True, False)
 
 			Select Case error_Renamed
-				Case DBConnector.TrueFalseErrorType.Error_Renamed
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
 					typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 					typConnection.dbcConnector.ClearErrorException()
 					Return False
 
-				Case DBConnector.TrueFalseErrorType.False_Renamed
+				Case DBConnector.TrueFalseErrorType.False
 
 					Return False
 
-				Case DBConnector.TrueFalseErrorType.True_Renamed
+				Case DBConnector.TrueFalseErrorType.True
 
 					decInvoiceMinimumAmount = typPricingSearch.FixedValue
 					' Unlike the admin fee lookups, a found value of 0 counts as no minimum.

@@ -447,7 +447,7 @@ Partial Public Class clsInvoice
         Dim bSuccess As Boolean = False
         Dim sType As String = ""
         Try
-            Dim sPrefix As String = GetOrderNumberPrefix_IfUsed(0, typConnection)
+            Dim sPrefix As String = clsWarehouse.GetOrderNumberPrefix_IfUsed(0, typConnection)
 
             If bInTransaction = False Then
                 typConnection.dbcConnector.BeginTransaction()
@@ -625,7 +625,7 @@ Partial Public Class clsInvoice
                 sFilter = sFilter & " FlagField1 = " & CStr(0)
                 ' The WMS record types are listed only when the warehouse module is installed.
                 If Not clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.enumWarehouse, typConnection) Then
-                    sFilter = sFilter & " AND NOT Numfield1 IN ( " & CStr(ICS_Enums.eInvoiceRecordType.WMS_Inventory) & ", " & CStr(ICS_Enums.eInvoiceRecordType.WMS_Charges) & " ) "
+                    sFilter = sFilter & " AND NOT Numfield1 IN ( " & CStr(eInvoiceRecordType.WMS_Inventory) & ", " & CStr(eInvoiceRecordType.WMS_Charges) & " ) "
                 End If
                 .RowFilter = sFilter
                 .Sort = "NumField1"

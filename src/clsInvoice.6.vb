@@ -193,12 +193,12 @@ Partial Public Class clsInvoice
             With typConnection.dbcConnector
                 objDS = .GetDataSet(strSQL)
                 Select Case .DatasetIsEmpty(objDS)
-                    Case TrueFalseErrorType.NoRecords_NoErrorException
+                    Case TrueFalseErrorType.True
                         'No records found
-                    Case TrueFalseErrorType.items_NoErrorException
+                    Case TrueFalseErrorType.False
                         'Value returned
                         GetInvoiceRunTypeID = Val(objDS.Tables(0).Rows(0).Item("NumField10").ToString)
-                    Case TrueFalseErrorType.TrueFalseErrorTypes_ErrorOccured
+                    Case TrueFalseErrorType.Error
                         'Error occured
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                             .GetErrorException, MsgBoxStyle.Critical)
@@ -216,8 +216,8 @@ Partial Public Class clsInvoice
         GetInvoiceRecordType_ByTypeID = eInvoiceRecordType.All
 
         Try
-            GetInvoiceRecordType_ByTypeID = CType(GetEnum(typConnection, "INVOICE_RECORD_TYPE", _
-                lInvoiceRecordTypeID, ReturnTypes.enumID, False), eInvoiceRecordType)
+            GetInvoiceRecordType_ByTypeID = CType(clsParamVar.GetEnum(typConnection, "INVOICE_RECORD_TYPE", _
+                lInvoiceRecordTypeID, ReturnTypes.NumField1, False), eInvoiceRecordType)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
@@ -241,13 +241,13 @@ Partial Public Class clsInvoice
                 objDS = .GetDataSet(strSQL)
 
                 Select Case .DatasetIsEmpty(objDS)
-                    Case TrueFalseErrorType.NoRecords_NoErrorException
+                    Case TrueFalseErrorType.True
                         'No records found
-                    Case TrueFalseErrorType.items_NoErrorException
+                    Case TrueFalseErrorType.False
                         'Value returned
                         lTypeID = Val(objDS.Tables(0).Rows(0).Item("Type_InvCred").ToString)
 
-                    Case TrueFalseErrorType.TrueFalseErrorTypes_ErrorOccured
+                    Case TrueFalseErrorType.Error
                         'Error occured
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                             .GetErrorException, MsgBoxStyle.Critical)
@@ -336,7 +336,7 @@ Partial Public Class clsInvoice
             sSQL &= " SELECT "
             ' TOP 2 is enough to tell one match from many without reading every row. More than one
             ' match returns False further down.
-            If eSearch <> AdvancedTextBox.eSearchField.searchID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 sSQL &= "  TOP 2 "
             End If
             sSQL &= "  [ID] "
@@ -344,12 +344,12 @@ Partial Public Class clsInvoice
             sSQL &= " FROM "
             sSQL &= "   [FMS_InvoiceHeader] "
 
-            If eSearch = AdvancedTextBox.eSearchField.searchID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL &= " WHERE [ID] = " & lID
             Else
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.searchCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL &= " [InvoiceNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 End Select
             End If
@@ -371,15 +371,15 @@ Partial Public Class clsInvoice
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(objDS)
 
-                Case TrueFalseErrorType.TrueFalseErrorTypes_ErrorOccured
+                Case TrueFalseErrorType.Error
                     'Error occured
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                         chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.NoRecords_NoErrorException
+                Case TrueFalseErrorType.True
                     'No records found
                     Return False
-                Case TrueFalseErrorType.items_NoErrorException
+                Case TrueFalseErrorType.False
                     'Value returned
                     If objDS.Tables(0).Rows.Count > 1 Then
                         Return False
@@ -425,15 +425,15 @@ Partial Public Class clsInvoice
             With typConnection.dbcConnector
                 objDS = .GetDataSet(strSQL)
                 Select Case .DatasetIsEmpty(objDS)
-                    Case TrueFalseErrorType.NoRecords_NoErrorException
+                    Case TrueFalseErrorType.True
                         'No records found
 
-                    Case TrueFalseErrorType.TrueFalseErrorTypes_ErrorOccured
+                    Case TrueFalseErrorType.Error
                         'Error occured
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                             .GetErrorException, MsgBoxStyle.Critical)
 
-                    Case TrueFalseErrorType.items_NoErrorException
+                    Case TrueFalseErrorType.False
                         'Value returned
                         strInvoiceNo = objDS.Tables(0).Rows(0).Item("InvoiceNo").ToString
                         'Credit note on the invoice
@@ -585,13 +585,13 @@ Partial Public Class clsInvoice
                 .ChargeRate = CDbl(typServiceCharge.SubTotal)
                 .LineTotal = CDbl(typServiceCharge.SubTotal)
                 .Tax = typServiceCharge.Tax
-                .TaxID = Val(typConnection.prmParameters.GetParamID("TAX", SearchParam_Types.FullCode, "G", SearchParam_SortByTypes.SortDefault))
+                .TaxID = Val(typConnection.prmParameters.GetParamID("TAX", SearchParam_Types.Code, "G", SearchParam_SortByTypes.ID))
                 .UOMID = 0
-                ._ChargeTypeDesc = clsParamVar.GetValue(typConnection, "SERVICE_CODE", ReturnTypes.enumID, lCodeID, ReturnTypes.enumDescription, False, False)
+                ._ChargeTypeDesc = clsParamVar.GetValue(typConnection, "SERVICE_CODE", ReturnTypes.ID, lCodeID, ReturnTypes.Description, False, False)
                 ._UOMCode = ""
             End With
 
-            strErrorMsg = clsServiceCharge.InsertWMS_ServiceCharge(typServiceCharge, e_SystemType.WMS, typConnection, True)
+            strErrorMsg = clsServiceCharge.InsertWMS_ServiceCharge(typServiceCharge, WMS_CommonFunction.e_SystemType.WMS, typConnection, True)
 
             ' InsertWMS_ServiceCharge returns the new service charge number on success, so a
             ' non-empty string means success here. An empty string leaves the function returning

@@ -78,7 +78,7 @@ Partial Public Class clsInvoice
                 .Tax = typServCharge.Tax
                 ' The line's TaxID is the generic "TAX" parameter, which matches the default rate
                 ' used for the header tax.
-                .TaxID = CLng(Val(typConnection.prmParameters.GetParamID("TAX", ManageParameters.SearchParam_Types.HandleGeneric, "G")))
+                .TaxID = CLng(Val(typConnection.prmParameters.GetParamID("TAX", ManageParameters.SearchParam_Types.Code, "G")))
                 .UOMID = _lFuelLevyUOMID
                 ._ChargeTypeDesc = _sFuelLevyDesc
                 ._UOMCode = _sFuelLevyUOMCode
@@ -153,7 +153,7 @@ Partial Public Class clsInvoice
             End If
 
             If _lFuelLevyPricingCodeID = 0 Then
-                _lFuelLevyPricingCodeID = CLng(Val(typConnection.prmParameters.GetParamID("PRICING_CODE", ManageParameters.SearchParam_Types.HandleGeneric, "FUEL")))
+                _lFuelLevyPricingCodeID = CLng(Val(typConnection.prmParameters.GetParamID("PRICING_CODE", ManageParameters.SearchParam_Types.Code, "FUEL")))
             End If
 
             typPricing.PricingCodeID = _lFuelLevyPricingCodeID
@@ -161,7 +161,7 @@ Partial Public Class clsInvoice
             typPricing.SearchDate = Today
             typPricing.IsQuantityBreak = 0
 
-            If Pricing.clsPricing.GetDebtorPricingValues(typPricing, typConnection.chlHandler, typConnection.prmParameters) = DBConnector.TrueFalseErrorType.TrueVal Then
+            If Pricing.clsPricing.GetDebtorPricingValues(typPricing, typConnection.chlHandler, typConnection.prmParameters) = DBConnector.TrueFalseErrorType.True Then
                 ' FixedValue is read as a percentage. The caller divides it by 100.
                 GetFuelLevyRate = CDec(typPricing.FixedValue)
             End If
@@ -202,11 +202,11 @@ Partial Public Class clsInvoice
 
             Dim typDS As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typDS)
-                Case DBConnector.TrueFalseErrorType.ErrorVal
+                Case DBConnector.TrueFalseErrorType.Error
                     GetTotalTransportCharges = -1
-                Case DBConnector.TrueFalseErrorType.TrueVal
+                Case DBConnector.TrueFalseErrorType.True
                     Exit Function
-                Case DBConnector.TrueFalseErrorType.FalseVal
+                Case DBConnector.TrueFalseErrorType.False
                     ' SUM over no rows returns NULL, which leaves the result at 0.
                     If Not IsDBNull(typDS.Tables(0).Rows(0).Item("LineTotal")) Then
                         GetTotalTransportCharges = CDec(typDS.Tables(0).Rows(0).Item("LineTotal"))
@@ -234,7 +234,7 @@ Partial Public Class clsInvoice
             GetCustomerOrderDetails += " FMS_InvoiceLines.NumField1 = CustomerOrderLine.CustomerOrderID "
             ' NumField7 holds the source kind of the invoice line and NumField1 holds that
             ' source's ID. Both must match, or IDs from other sources would join.
-            GetCustomerOrderDetails += " AND FMS_InvoiceLines.NumField7 = " & enumInvoiceLineSource.CustomerOrder & ")"
+            GetCustomerOrderDetails += " AND FMS_InvoiceLines.NumField7 = " & eWMS_DocumentType.CustomerOrder & ")"
             GetCustomerOrderDetails += " INNER JOIN Param ON Param.ID = CustomerOrderLine.ChargingMethodID "
 
             GetCustomerOrderDetails += " WHERE FMS_InvoiceLines.InvoiceHeaderID = " & lInvoiceID
@@ -249,7 +249,7 @@ Partial Public Class clsInvoice
             GetCustomerOrderDetails += " FMS_InvoiceLines "
             GetCustomerOrderDetails += " INNER JOIN CustomerOrderExtraCharges ON ("
             GetCustomerOrderDetails += " FMS_InvoiceLines.NumField1 = CustomerOrderExtraCharges.CustomerOrderID "
-            GetCustomerOrderDetails += " AND FMS_InvoiceLines.NumField7 = " & enumInvoiceLineSource.CustomerOrder & ")"
+            GetCustomerOrderDetails += " AND FMS_InvoiceLines.NumField7 = " & eWMS_DocumentType.CustomerOrder & ")"
             GetCustomerOrderDetails += " INNER JOIN Param ON Param.ID = CustomerOrderExtraCharges.ChargeID "
 
             GetCustomerOrderDetails += " WHERE FMS_InvoiceLines.InvoiceHeaderID = " & lInvoiceID
@@ -274,7 +274,7 @@ Partial Public Class clsInvoice
             GetStockReceiptDetails += " FMS_InvoiceLines "
             GetStockReceiptDetails += " INNER JOIN StockOrderLine ON ("
             GetStockReceiptDetails += " FMS_InvoiceLines.NumField1 = StockOrderLine.StockOrderID "
-            GetStockReceiptDetails += " AND FMS_InvoiceLines.NumField7 = " & enumInvoiceLineSource.StockReceipt & ")"
+            GetStockReceiptDetails += " AND FMS_InvoiceLines.NumField7 = " & eWMS_DocumentType.StockReceipt & ")"
             GetStockReceiptDetails += " INNER JOIN Param ON Param.ID = StockOrderLine.ServiceID "
 
             GetStockReceiptDetails += " WHERE FMS_InvoiceLines.InvoiceHeaderID = " & lInvoiceID
@@ -288,7 +288,7 @@ Partial Public Class clsInvoice
             GetStockReceiptDetails += " FMS_InvoiceLines "
             GetStockReceiptDetails += " INNER JOIN StockOrderExtraCharges ON ( "
             GetStockReceiptDetails += " FMS_InvoiceLines.NumField1 = StockOrderExtraCharges.StockOrderID "
-            GetStockReceiptDetails += " AND FMS_InvoiceLines.NumField7 = " & enumInvoiceLineSource.StockReceipt & ")"
+            GetStockReceiptDetails += " AND FMS_InvoiceLines.NumField7 = " & eWMS_DocumentType.StockReceipt & ")"
             GetStockReceiptDetails += " INNER JOIN Param ON Param.ID = StockOrderExtraCharges.ChargeID "
 
             GetStockReceiptDetails += " WHERE FMS_InvoiceLines.InvoiceHeaderID = " & lInvoiceID
@@ -311,7 +311,7 @@ Partial Public Class clsInvoice
             GetServiceChargeDetails += " FMS_InvoiceLines "
             GetServiceChargeDetails += " INNER JOIN WMS_ServiceChargeLine ON ("
             GetServiceChargeDetails += " FMS_InvoiceLines.NumField1 = WMS_ServiceChargeLine.ServiceChargeID "
-            GetServiceChargeDetails += " AND FMS_InvoiceLines.NumField7 = " & enumInvoiceLineSource.ServiceCharge & ")"
+            GetServiceChargeDetails += " AND FMS_InvoiceLines.NumField7 = " & eWMS_DocumentType.ServiceCharge & ")"
             GetServiceChargeDetails += " INNER JOIN Param ON Param.ID = WMS_ServiceChargeLine.ChargeTypeID "
 
             GetServiceChargeDetails += " WHERE FMS_InvoiceLines.InvoiceHeaderID = " & lInvoiceID
@@ -333,7 +333,7 @@ Partial Public Class clsInvoice
             GetServiceCreditDetails += " FMS_InvoiceLines "
             GetServiceCreditDetails += " INNER JOIN WMS_ServiceCreditLine ON ("
             GetServiceCreditDetails += " FMS_InvoiceLines.NumField1 = WMS_ServiceCreditLine.ServiceCreditID "
-            GetServiceCreditDetails += " AND FMS_InvoiceLines.NumField7 = " & enumInvoiceLineSource.ReverseCharge & ")"
+            GetServiceCreditDetails += " AND FMS_InvoiceLines.NumField7 = " & eWMS_DocumentType.ServiceCredit & ")"
             GetServiceCreditDetails += " INNER JOIN Param ON Param.ID = WMS_ServiceCreditLine.ChargeTypeID  "
 
             GetServiceCreditDetails += " WHERE FMS_InvoiceLines.InvoiceHeaderID = " & lInvoiceID
@@ -378,10 +378,10 @@ Partial Public Class clsInvoice
             typDS = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typDS)
-                Case DBConnector.TrueFalseErrorType.TrueVal
-                Case DBConnector.TrueFalseErrorType.ErrorVal
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FalseVal
+                Case DBConnector.TrueFalseErrorType.False
                     GetDebtorWMSInvoicePrintFormatID = CLng(typDS.Tables(0).Rows(0).Item("WMSInvoicePrintingFormatID"))
             End Select
         Catch Ex As Exception

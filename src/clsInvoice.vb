@@ -70,7 +70,7 @@ Partial Public Class clsInvoice
 
             ' The parameter ID is compared against Type_InvCred in the SQL below. It must stay a
             ' number so it can be concatenated unquoted.
-            enumRecordType = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.SystemID, 2, ManageParameters.SearchParam_SortByTypes.ssarName))
+            enumRecordType = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 2, ManageParameters.SearchParam_SortByTypes.ID))
 
             sSQL = "SELECT " & ControlChars.NewLine & _
                     "       ID " & ControlChars.NewLine & _
@@ -252,8 +252,8 @@ Partial Public Class clsInvoice
             If _lConsInvoicedStatusID = 0 Then
 
                 'get only once the status
-                _lConsInvoicedStatusID = typConnection.prmParameters.GetParamID("CONSIGN_FIN_STATUS", ManageParameters.SearchParam_Types.SystemID, 5, ManageParameters.SearchParam_SortByTypes.ssarName) 'invoiced'
-                _lConsReadyStatusID = typConnection.prmParameters.GetParamID("CONSIGN_FIN_STATUS", ManageParameters.SearchParam_Types.SystemID, 3, ManageParameters.SearchParam_SortByTypes.ssarName) 'Ready for invoice'
+                _lConsInvoicedStatusID = typConnection.prmParameters.GetParamID("CONSIGN_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, 5, ManageParameters.SearchParam_SortByTypes.ID) 'invoiced'
+                _lConsReadyStatusID = typConnection.prmParameters.GetParamID("CONSIGN_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, 3, ManageParameters.SearchParam_SortByTypes.ID) 'Ready for invoice'
 
             End If
 
@@ -265,12 +265,12 @@ Partial Public Class clsInvoice
                 lTransporterDocStatusID = _lConsInvoicedStatusID
                 ' The credit status IDs are looked up on every call and are not cached like the
                 ' consignment IDs.
-                lCreditDocStatusID = clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.Invoiced, typConnection, ManageParameters.ReturnTypes.rtID)
+                lCreditDocStatusID = clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.Invoiced, typConnection, ManageParameters.ReturnTypes.ID)
 
             Else
 
                 lTransporterDocStatusID = _lConsReadyStatusID
-                lCreditDocStatusID = clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.ReadyToInvoice, typConnection, ManageParameters.ReturnTypes.rtID)
+                lCreditDocStatusID = clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.ReadyToInvoice, typConnection, ManageParameters.ReturnTypes.ID)
 
             End If
 
@@ -354,7 +354,7 @@ Partial Public Class clsInvoice
             If _lConsReadyStatusID = 0 Then
 
                 'get only once the status
-                _lConsReadyStatusID = typConnection.prmParameters.GetParamID("CONSIGN_FIN_STATUS", ManageParameters.SearchParam_Types.SystemID, 3, ManageParameters.SearchParam_SortByTypes.ssarName) 'Ready for invoice'
+                _lConsReadyStatusID = typConnection.prmParameters.GetParamID("CONSIGN_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, 3, ManageParameters.SearchParam_SortByTypes.ID) 'Ready for invoice'
 
             End If
 
@@ -384,7 +384,7 @@ Partial Public Class clsInvoice
             sSQL &= " UPDATE [TMS_CNCredit] " & ControlChars.NewLine
             sSQL &= " SET " & ControlChars.NewLine
             ' Looked up on every call; it is not cached.
-            sSQL &= " [StatusID] = " & clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.ReadyToInvoice, typConnection, ManageParameters.ReturnTypes.rtID) & ControlChars.NewLine
+            sSQL &= " [StatusID] = " & clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.ReadyToInvoice, typConnection, ManageParameters.ReturnTypes.ID) & ControlChars.NewLine
 
             'A transporter document is only used once in the invoice header
             'Clear reference to invoice

@@ -15,7 +15,7 @@ Public Class clsInvoiceDistribution
                 ' If the dataset is empty, neither branch runs and the caller gets a new, unfilled
                 ' object.
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                    Case DBConnector.TrueFalseErrorType.FALSE
+                    Case DBConnector.TrueFalseErrorType.False
                         Dim rowThis As DataRow
 
                         ' lRow is a zero-based row index, and the default of 0 reads the first
@@ -40,7 +40,7 @@ Public Class clsInvoiceDistribution
                         End If
 
                         rowThis = Nothing
-                    Case DBConnector.TrueFalseErrorType.Err_Encountered
+                    Case DBConnector.TrueFalseErrorType.Error
                         'Logging Code
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
@@ -348,7 +348,7 @@ Public Class clsInvoiceDistribution
             Dim dtsDB As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDB)
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
 
                     For i As Integer = 0 To dtsDB.Tables(0).Rows.Count - 1
 
@@ -356,11 +356,11 @@ Public Class clsInvoiceDistribution
                         ' new upper bound: with 2 elements, ReDim (2) makes 3 and the new row goes
                         ' into index 2.
                         ReDim Preserve GetInvoiceDistributions(GetInvoiceDistributions.Length)
-                        GetInvoiceDistributions(GetInvoiceDistributions.Length - 1) = Populate_FMS_InvoiceDistribution(dtsDB, typConnection, i)
+                        GetInvoiceDistributions.SetValue(Populate_FMS_InvoiceDistribution(dtsDB, typConnection, i), GetInvoiceDistributions.Length - 1)
 
                     Next
 
-                Case DBConnector.TrueFalseErrorType.Err_Encountered
+                Case DBConnector.TrueFalseErrorType.Error
 
                     'Logging code
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)

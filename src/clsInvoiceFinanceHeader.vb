@@ -15,10 +15,10 @@ Public Class clsInvoiceFinanceHeader
             Dim dbcErr As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             ' VB evaluates the comparisons left to right, so this reads as (dbcErr <>
             ' Error_Condition) = True. Any result other than Error_Condition gets past this check.
-            If dbcErr <> DBConnector.TrueFalseErrorType.Error_Condition = True Then
+            If dbcErr <> DBConnector.TrueFalseErrorType.Error = True Then
                 ' False_Condition means the dataset has rows. On an empty dataset the header comes
                 ' back with default values and no error is reported.
-                If dbcErr = DBConnector.TrueFalseErrorType.False_Condition = True Then
+                If dbcErr = DBConnector.TrueFalseErrorType.False = True Then
                     Dim w_dttTable As DataTable = dtsDataset.Tables(0)
                     ' A row index beyond the table throws. The error is reported, and the unfilled
                     ' header is returned.

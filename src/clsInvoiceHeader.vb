@@ -19,11 +19,11 @@ Public Class clsInvoiceHeader
             ' DatasetIsEmpty answers True, False or Error. True (no rows) falls through to the
             ' unfilled header below.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.tfError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                     typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Try
-                Case TrueFalseErrorType.tfFalse
+                Case TrueFalseErrorType.False
                     Return Populate_FMS_InvoiceHeader(dtsDataset.Tables(0).Rows(lRow), _
                                                             typConnection)
             End Select
@@ -248,11 +248,11 @@ Public Class clsInvoiceHeader
             Select Case eSearch
                 ' A search type not listed here adds no WHERE clause, and the whole table is read.
                 ' The lookup then succeeds only if the table holds a single header.
-                Case eSearchField.eSearch_ID
+                Case eSearchField.ID
                     sSQL = sSQL & " WHERE ID = " & lID
-                Case eSearchField.eSearch_Code
+                Case eSearchField.Code
                     sSQL = sSQL & " WHERE InvoiceNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                Case eSearchField.eSearch_Description
+                Case eSearchField.Description
                     ' A description search is not supported. ID -1 makes the query return nothing
                     ' unless a header actually has that id.
                     sSQL = sSQL & " WHERE ID = -1 "
@@ -261,15 +261,15 @@ Public Class clsInvoiceHeader
             datDataset = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(datDataset)
-                Case TrueFalseErrorType.tfError
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                     chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case TrueFalseErrorType.tfTrue
+                Case TrueFalseErrorType.True
                     Return False
 
-                Case TrueFalseErrorType.tfFalse
+                Case TrueFalseErrorType.False
                     ' An invoice number shared by more than one header is treated as no match
                     ' rather than picking one.
                     If datDataset.Tables(0).Rows.Count > 1 Then
@@ -449,7 +449,7 @@ Public Class clsInvoiceHeader
             sSQL = sSQL & " [InvoiceUpdated] = " & ynValue & " "
             ' Yes moves the invoice to the Updated status and No returns it to Entered. GLPeriodID
             ' is written in both cases, so pass the current period even when clearing the flag.
-            If ynValue = YesNoType.eyes Then
+            If ynValue = YesNoType.Yes Then
                 sSQL = sSQL & " , [StatusID] = " & clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Updated, typConnection) & " "
             Else
                 sSQL = sSQL & " , [StatusID] = " & clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Entered, typConnection) & " "
@@ -477,7 +477,7 @@ Public Class clsInvoiceHeader
             sSQL = sSQL & " SET "
             sSQL = sSQL & " [IsDistributed] = " & ynValue & " "
             ' Yes moves the invoice to Distributed. No steps it back to Updated, not to Entered.
-            If ynValue = YesNoType.eyes Then
+            If ynValue = YesNoType.Yes Then
                 sSQL = sSQL & " ,[StatusID] = " & clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Distributed, typConnection) & " "
             Else
                 sSQL = sSQL & " ,[StatusID] = " & clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Updated, typConnection) & " "

@@ -22,7 +22,7 @@ Public Class clsInvoiceLines
 
     Try
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case DBConnector.TrueFalseErrorType.ErrorInRoutine
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
         Case DBConnector.TrueFalseErrorType.True
         Case DBConnector.TrueFalseErrorType.False
@@ -237,19 +237,19 @@ Public Class clsInvoiceLines
       ' LEFT JOIN keeps a line even when it has no matching header row.
       sSQL &= " LEFT JOIN [FMS_InvoiceHeader] ON [FMS_InvoiceHeader].[ID] = [FMS_InvoiceLines].[InvoiceHeaderID] "
       Select Case eSearch
-        Case AdvancedTextBox.eSearchField.eID
+        Case AdvancedTextBox.eSearchField.ID
           sSQL &= " WHERE FMS_InvoiceLines.ID = " & lID
-        Case AdvancedTextBox.eSearchField.eCode
+        Case AdvancedTextBox.eSearchField.Code
           ' Every line of one invoice shares its InvoiceNo. A code search on an invoice with more
           ' than one line therefore returns several rows and fails the single-row check below.
           sSQL &= " WHERE FMS_InvoiceHeader.InvoiceNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-        Case AdvancedTextBox.eSearchField.eDescription
+        Case AdvancedTextBox.eSearchField.Description
           ' Description search is not offered here; it filters on ID -1.
           sSQL &= " WHERE FMS_InvoiceLines.ID = -1 "
       End Select
       Dim dtsDetails As System.Data.DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
       Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDetails)
-        Case DBConnector.TrueFalseErrorType.ErrorInRoutine
+        Case DBConnector.TrueFalseErrorType.Error
           chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException)
           Return False
         Case DBConnector.TrueFalseErrorType.True
@@ -591,7 +591,7 @@ Public Class clsInvoiceLines
       sSQL &= " ORDER by ID "
       Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
       Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-        Case DBConnector.TrueFalseErrorType.ErrorInRoutine
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
         Case DBConnector.TrueFalseErrorType.True
         Case DBConnector.TrueFalseErrorType.False

@@ -293,7 +293,7 @@ Public Class clsInvoiceRun
                     lRunTypeID = dtsDataset.Tables(0).Rows(0).Item("RunTypeID")
             End Select
 
-            GetInvoiceRunType = typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.SPT_ID, lRunTypeID, ManageParameters.SearchParam_SortByTypes.SPS_ID)
+            GetInvoiceRunType = typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.ID, lRunTypeID, ManageParameters.SearchParam_SortByTypes.ID)
 
         Catch ex As Exception
             ' After an exception the function returns the default enum value, since no result was

@@ -38,7 +38,7 @@ Public Class clsInvoiceSubLines
 					End With
 
 				' The error is reported, yet the unfilled object is still returned.
-				Case DBConnector.TrueFalseErrorType.Err
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
 
 			End Select

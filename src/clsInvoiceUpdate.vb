@@ -212,7 +212,7 @@ Public Class clsInvoiceUpdate
             ' A reversal bypasses the InvoiceUpdated check so an already posted invoice can be
             ' processed; the status test applies both ways. When this block is skipped, InvoiceID
             ' is never assigned and callers treat the result as not postable.
-            If (typInvHeader.InvoiceUpdated = YesNoType.No Or bIsReverse) And typInvHeader.StatusID <> clsParamVar.GetID(typConnection, "INVOICE_STATUS", 3, ReturnTypes.typReturnID) Then
+            If (typInvHeader.InvoiceUpdated = YesNoType.No Or bIsReverse) And typInvHeader.StatusID <> clsParamVar.GetID(typConnection, "INVOICE_STATUS", 3, ReturnTypes.NumField1) Then
                 'invoice status not edit and invoice not updated
 
                 With typInvUpdate
@@ -469,7 +469,7 @@ Public Class clsInvoiceUpdate
                     strTotalSQL &= clsDailySales.GetSQL_SaveDailySales(.DailySales, typConnection)
                 End If
 
-                _bUpdateConsignmentCosts = (clsParamVar.GetEnum(typConnection, "YESNO", _typClientPrefConsInv.GetValue_DefaultValue("CALC_CONSIGNMENT_COSTS"), ReturnTypes.typReturnName) = YesNoType.Yes)
+                _bUpdateConsignmentCosts = (clsParamVar.GetEnum(typConnection, "YESNO", _typClientPrefConsInv.GetValue_DefaultValue("CALC_CONSIGNMENT_COSTS"), ReturnTypes.NumField1) = YesNoType.Yes)
 
                 ' When reversing, the original posting rows are flagged as reversed. A plain
                 ' invoice reversal starts from the invoice's own transaction, so
@@ -514,22 +514,22 @@ Public Class clsInvoiceUpdate
             ' _lInvoiceTypeID at 0. Later connections reuse them.
             If _lInvoiceTypeID = 0 Then
                 'DocRef TypeID
-                _lInvoiceTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(1), ManageParameters.SearchParam_SortByTypes.enuID)
-                _lCreditNoteTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(4), ManageParameters.SearchParam_SortByTypes.enuID)
+                _lInvoiceTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.ID)
+                _lCreditNoteTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(4), ManageParameters.SearchParam_SortByTypes.ID)
 
                 'Transaction TypeID
-                _lInvoiceTransactionTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(1), ManageParameters.SearchParam_SortByTypes.enuID)
-                _lCreditNoteTransactionTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(4), ManageParameters.SearchParam_SortByTypes.enuID)
+                _lInvoiceTransactionTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.ID)
+                _lCreditNoteTransactionTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(4), ManageParameters.SearchParam_SortByTypes.ID)
 
                 'INVOICE_RECORD_TYPE
-                _lRecordTypeInvoice = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(1), ManageParameters.SearchParam_SortByTypes.enuID)
-                _lRecordTypeCreditNote = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(2), ManageParameters.SearchParam_SortByTypes.enuID)
-                _lRecordTypeServiceInvoice = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(4), ManageParameters.SearchParam_SortByTypes.enuID)
-                _lRecordTypeServiceCreditNote = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(5), ManageParameters.SearchParam_SortByTypes.enuID)
+                _lRecordTypeInvoice = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.ID)
+                _lRecordTypeCreditNote = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(2), ManageParameters.SearchParam_SortByTypes.ID)
+                _lRecordTypeServiceInvoice = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(4), ManageParameters.SearchParam_SortByTypes.ID)
+                _lRecordTypeServiceCreditNote = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(5), ManageParameters.SearchParam_SortByTypes.ID)
 
                 'Reversed txn
-                _lRevCreditTransactionTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(10), ManageParameters.SearchParam_SortByTypes.enuID)
-                _lRevInvoiceTransactionTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.enuEquals, CStr(9), ManageParameters.SearchParam_SortByTypes.enuID)
+                _lRevCreditTransactionTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(10), ManageParameters.SearchParam_SortByTypes.ID)
+                _lRevInvoiceTransactionTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(9), ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             ' The BAS variables are cached separately from the type IDs above, on first use.
@@ -610,8 +610,8 @@ Public Class clsInvoiceUpdate
             Dim strSQL As String = ""
             Dim dtSet As DataSet
             Dim tblLines As DataTable
-            Dim lReceiptTxnType As Int64 = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 5, ReturnTypes.typReturnID)
-            Dim lInvoiceTxnType As Int64 = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 1, ReturnTypes.typReturnID)
+            Dim lReceiptTxnType As Int64 = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 5, ReturnTypes.NumField1)
+            Dim lInvoiceTxnType As Int64 = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 1, ReturnTypes.NumField1)
 
             'get list of deposits distributed to invoice
             strSQL = "SELECT * FROM ("
@@ -624,7 +624,7 @@ Public Class clsInvoiceUpdate
             strSQL &= "        WHERE DocumentTypeID = " & lReceiptTxnType & " AND DocumentReferenceID = FMS_CashReceiptsHeader.ID ORDER BY RecordDate DESC, ID DESC) AS ClosingBalance "
             strSQL &= "    FROM FMS_CashReceiptsHeader "
             strSQL &= "    WHERE ProFormaInvoiceID = " & typInvUpdate.InvoiceID
-            strSQL &= "    AND FMS_CashReceiptsHeader.StatusID = " & clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ReturnTypes.typReturnID)
+            strSQL &= "    AND FMS_CashReceiptsHeader.StatusID = " & clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ReturnTypes.NumField1)
             strSQL &= " ) AS Lines WHERE ClosingBalance <> 0 "
 
             dtSet = typConnection.dbcConnector.GetDataSet(strSQL)
@@ -651,9 +651,9 @@ Public Class clsInvoiceUpdate
                 typCashReceiptsHeader.PaymentReference = typInvUpdate.InvoiceNo
                 typCashReceiptsHeader.CustomerID = CLng(lRow("CustomerID"))
                 typCashReceiptsHeader.GLPeriodID = typInvUpdate.DebtorTransaction.GLPeriodID
-                typCashReceiptsHeader.PaymentMethodID = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", 0, ReturnTypes.typReturnID)
+                typCashReceiptsHeader.PaymentMethodID = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", 0, ReturnTypes.NumField1)
                 typCashReceiptsHeader.ReceiptDate = typInvUpdate.DebtorTransaction.RecordDate
-                typCashReceiptsHeader.StatusID = clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ReturnTypes.typReturnID)   'Unposted
+                typCashReceiptsHeader.StatusID = clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ReturnTypes.NumField1)   'Unposted
                 typCashReceiptsHeader.IsDistributed = YesNoType.Yes
 
                 ' Two lines: index 0 clears the deposit and index 1 applies the same amount to the
@@ -740,12 +740,12 @@ Public Class clsInvoiceUpdate
             Dim lRecordLockType As Int64
             Dim lInvoiceTypeID As Int64
 
-            lLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.enuEquals, CStr(38), SearchParam_SortByTypes.enuID)
-            lRecordLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.enuEquals, CStr(39), SearchParam_SortByTypes.enuID)
+            lLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, CStr(38), SearchParam_SortByTypes.ID)
+            lRecordLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, CStr(39), SearchParam_SortByTypes.ID)
             ' This uses the same lookup as _lRecordTypeCreditNote. Plain credit notes therefore
             ' take lRecordLockType, and every other document, including service credit notes,
             ' takes lLockType.
-            lInvoiceTypeID = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.enuEquals, CStr(2), SearchParam_SortByTypes.enuID)
+            lInvoiceTypeID = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, CStr(2), SearchParam_SortByTypes.ID)
 
             SetCommonVariables(typConnection)
 
@@ -805,7 +805,7 @@ Public Class clsInvoiceUpdate
             If strMsg <> "" Then
                 ' Drops the trailing vbNewLine, which is two characters.
                 strMsg = strMsg.Substring(0, strMsg.Length - 2)
-                typConnection.chlHandler.MLMsg_Handler("stdRecordsLocked", , strMsg)
+                typConnection.chlHandler.MLMsg_Handler("stdRecordsLocked", vbOKOnly, strMsg)
             End If
 
             ' Reports how many invoices were posted and the sum of their transaction amounts.
@@ -845,7 +845,7 @@ Public Class clsInvoiceUpdate
 
             Dim strNameMsg As String = ""
 
-            lLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.enuEquals, CStr(38), SearchParam_SortByTypes.enuID)
+            lLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, CStr(38), SearchParam_SortByTypes.ID)
 
             SetCommonVariables(typConnection)
 
@@ -889,7 +889,7 @@ Public Class clsInvoiceUpdate
 
             If strMsg <> "" Then
                 strMsg = strMsg.Substring(0, strMsg.Length - 2)
-                typConnection.chlHandler.MLMsg_Handler("stdRecordsLocked", , strMsg)
+                typConnection.chlHandler.MLMsg_Handler("stdRecordsLocked", vbOKOnly, strMsg)
             End If
 
             typConnection.chlHandler.MLMsg_Handler("clsInvoiceUpdate_18", MsgBoxStyle.Information, lCounter, typConnection.mlpProcessor.FormatNumber(dblValue, "Currency"))
@@ -927,7 +927,7 @@ Public Class clsInvoiceUpdate
                 typInvoiceHeader = clsInvoiceHeader.GetFMS_InvoiceHeader(lstInvoiceIDs(lCount), typConnection)
 
                 ' Only invoices in the status looked up here can be reversed.
-                If typInvoiceHeader.StatusID <> clsParamVar.GetID(typConnection, "INVOICE_STATUS", 1, ReturnTypes.typReturnID) Then
+                If typInvoiceHeader.StatusID <> clsParamVar.GetID(typConnection, "INVOICE_STATUS", 1, ReturnTypes.NumField1) Then
                     typConnection.chlHandler.MLMsg_Handler("clsInvoiceUpdate_15", MsgBoxStyle.Exclamation, typInvoiceHeader.InvoiceNo)
                     bSuccess = False
                     Exit Try
@@ -972,7 +972,7 @@ Public Class clsInvoiceUpdate
                     ' match the open status.
                     Dim typGLPeriod As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(typInvoiceHeader.GLPeriodID, typConnection)
 
-                    If typGLPeriod.DebtorsInvoicingStatusID <> clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", 1, ReturnTypes.typReturnID) Then   'Not Open
+                    If typGLPeriod.DebtorsInvoicingStatusID <> clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", 1, ReturnTypes.NumField1) Then   'Not Open
                         typConnection.chlHandler.MLMsg_Handler("clsInvoiceUpdate_17", MsgBoxStyle.Exclamation, typInvoiceHeader.InvoiceNo, typGLPeriod.GLPeriod)
                         bSuccess = False
                         Exit Try

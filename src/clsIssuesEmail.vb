@@ -48,10 +48,10 @@ Public Class clsIssuesEmail
             dtsIssueTaskEmails = typConnection.dbcConnector.GetDataSet(sSQL)
             ' Only the False result (dataset not empty) goes on to send reminders.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsIssueTaskEmails)
-                Case DBConnector.TrueFalseErrorType.Unknown_ReturnError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.False_DatasetIsEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     Dim dvwIssuesAndTasks As DataView = dtsIssueTaskEmails.Tables(0).DefaultView
 
                     sListOfIssueNumbers = String.Empty
@@ -361,7 +361,7 @@ Public Class clsIssuesEmail
             Dim sSubject As String = ""
             Dim sMessage As String = ""
             Dim sAssignedTo_Email As String = ""
-            Dim typUser As cls_User = ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID)
+            Dim typUser As ICS_Security.cls_User = ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID)
             Dim objSearch As New cls_SearchUser_OptionTypes
 
             With objSearch
@@ -403,7 +403,7 @@ Public Class clsIssuesEmail
             With typSupportTask
                 sMessage &= "<br><br>" & "Task Code: " & ._TaskCode_Code
                 sMessage &= "<br>" & "Progression: " & ._ProgressionDescription
-                sMessage &= "<br>" & "Assigned To: " & clsUser.GetUser(.AssignedTo).Name
+                sMessage &= "<br>" & "Assigned To: " & ICS_Security.clsUser.GetUser(.AssignedTo).Name
                 sMessage &= "<br>" & "Status: " & ._StatusCode
                 sMessage &= "<br>Detail:"
                 sMessage &= "<br>---------------------------------------------------------------"
@@ -422,11 +422,11 @@ Public Class clsIssuesEmail
                 End If
             End With
 
-            sAssignedTo_Email = clsUser.GetUser(typSupportTask.AssignedTo).Email
+            sAssignedTo_Email = ICS_Security.clsUser.GetUser(typSupportTask.AssignedTo).Email
 
             ' The fifth argument joins the default sender and the assignee's address with ";".
             ' When the assignee has no address, that part is empty.
-            SendIndividualTaskEmail = New clsMail(sMailServer).SendMail(sSubject, sMessage, sSender, sReceiver, sEmailSender_Default & ";" & sAssignedTo_Email, "", True, Nothing)
+            SendIndividualTaskEmail = New CentralHandlerLibrary.clsMail(sMailServer).SendMail(sSubject, sMessage, sSender, sReceiver, sEmailSender_Default & ";" & sAssignedTo_Email, "", True, Nothing)
 
         Catch Exception As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, Exception, MsgBoxStyle.Critical)
@@ -443,7 +443,7 @@ Public Class clsIssuesEmail
             Dim lEmailingTypeID As Long
             Dim sEmailServer As String = ""
             Dim sSubject As String = typConnection.chlHandler.GetMLMessage("frmSupport_9", sSupportNo)
-            Dim typUser As cls_User
+            Dim typUser As ICS_Security.cls_User
 
             If lstEmailsToSend.Count < 1 Then Exit Try
 
@@ -461,7 +461,7 @@ Public Class clsIssuesEmail
                 If sSender = "" Then Exit Try  'User does not have email address, and does not wish to use the default
             End If
 
-            Dim clsEmail = New clsMail(sEmailServer)
+            Dim clsEmail = New CentralHandlerLibrary.clsMail(sEmailServer)
 
             'Send Emails
             For Each individualEmail As KeyValuePair(Of String, String) In lstEmailsToSend
@@ -493,7 +493,7 @@ Public Class clsIssuesEmail
     ''' <param name="typConnection">Database connection</param>
     ''' <returns>Empty string if we should not send, else the email address</returns>
     ''' <remarks>This DOES NOT automatically send the email to the default address</remarks>
-    Public Shared Function ShouldSendToDefaultEmailAddress(ByVal typUser As cls_User, ByVal typConnection As clsConnectionVars) As String
+    Public Shared Function ShouldSendToDefaultEmailAddress(ByVal typUser As ICS_Security.cls_User, ByVal typConnection As clsConnectionVars) As String
         ' The prompt is shown whether or not typUser has an address, so callers call this only
         ' when the address is empty. An exception returns "", as if the user had declined.
         ShouldSendToDefaultEmailAddress = ""
@@ -524,7 +524,7 @@ Public Class clsIssuesEmail
     ''' <param name="typConnection">Database connection</param>
     ''' <returns>Empty string if we should not send, else the email address</returns>
     ''' <remarks>This DOES NOT automatically send the email from the default address</remarks>
-    Public Shared Function ShouldSendFromDefaultEmailAddress(ByVal typUser As cls_User, ByVal typConnection As clsConnectionVars) As String
+    Public Shared Function ShouldSendFromDefaultEmailAddress(ByVal typUser As ICS_Security.cls_User, ByVal typConnection As clsConnectionVars) As String
         ' The prompt is shown whether or not typUser has an address. An exception returns "", as
         ' if the user had declined.
         ShouldSendFromDefaultEmailAddress = ""

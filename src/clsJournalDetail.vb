@@ -22,10 +22,10 @@ Public Class clsJournalDetail
             ' IsFalse means the dataset holds rows; the empty case falls to Case Else and leaves
             ' the object blank.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.IsError
+                Case TrueFalseErrorType.Error
                     'populate chlHandler with error stuff
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     ' A NULL in any of these columns makes the CLng/CDec/CDbl conversion throw.
                     ' The catch then reports it and returns the object filled only up to that
                     ' field.
@@ -435,10 +435,10 @@ Public Class clsJournalDetail
             strSQL = GetSQL_FMS_JournalDetail(typConnection, " WHERE [JournalHeaderID] = " & lFMS_JournalHeaderID)
             dtsTableDataset = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTableDataset)
-                Case TrueFalseErrorType.IsError
+                Case TrueFalseErrorType.Error
                     'populate chlHandler with error stuff
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     With dtsTableDataset.Tables(0)
                         For RowCount = 0 To CInt(.Rows.Count - 1)
                             ' The array grows by one on each row, keeping earlier entries.
@@ -464,7 +464,7 @@ Public Class clsJournalDetail
         Dim dtvTableDataview As New DataView
         Try
             Dim lOperCurrencyID As Long = clsCompanyInfo.GetCompanyInfo(typConnection).OperCurrencyID
-            Dim strDefaultCurrencyCode As String = clsParamVar.GetValue(typConnection, "CURRENCY_TYPE", ManageParameters.ReturnTypes._DefaultCurrencyCode, lOperCurrencyID, ManageParameters.ReturnTypes._Code, False, False)
+            Dim strDefaultCurrencyCode As String = clsParamVar.GetValue(typConnection, "CURRENCY_TYPE", ManageParameters.ReturnTypes.ID, lOperCurrencyID, ManageParameters.ReturnTypes.Code, False, False)
             strSQL = " SELECT " & vbNewLine
             strSQL &= " JD.* " & vbNewLine
             strSQL &= " ,CASE WHEN EnteredAmount = 0 THEN " & vbNewLine

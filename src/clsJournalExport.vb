@@ -31,10 +31,10 @@ Public Class clsJournalExport
 
             ' Val turns a missing or non-numeric ID into 0. Export then compares the client's
             ' system type against 0.
-            _lExternalSystemTypeID_GreenTree = Val(typConnection.prmParameters.GetParamID("GL_MAPPING_TYPE", SearchParam_Types.Exact, "1", CType(6, SearchParam_SortByTypes)))
+            _lExternalSystemTypeID_GreenTree = Val(typConnection.prmParameters.GetParamID("GL_MAPPING_TYPE", SearchParam_Types.NumField1, "1", CType(6, SearchParam_SortByTypes)))
             ' The save dialog is shown only when PROMPT_SAVE_DIALOG equals the Yes value, compared
             ' as a long.
-            _bPromptSave = _typClientPref.GetValue_DefaultValue("PROMPT_SAVE_DIALOG") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.LongValue)
+            _bPromptSave = _typClientPref.GetValue_DefaultValue("PROMPT_SAVE_DIALOG") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID)
 
             _bInitialised = True 'Put before Exception handling to prevent infinite error recursion.
         Catch ex As Exception
@@ -59,9 +59,9 @@ Public Class clsJournalExport
             Dim sInitialDirectory As String = ""
 
             Dim typJournalHeader As New cls_FMS_JournalHeader
-            sPrefix = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.ManualChoice, "PREFIX").TextField1
-            sSuffix = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.ManualChoice, "SUFFIX").TextField1
-            sInitialDirectory = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.ManualChoice, "DEFAULT_EXPORT_PATH").TextField1
+            sPrefix = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.Code, "PREFIX").TextField1
+            sSuffix = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.Code, "SUFFIX").TextField1
+            sInitialDirectory = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.Code, "DEFAULT_EXPORT_PATH").TextField1
 
             typJournalHeader = clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection)
 
@@ -192,11 +192,11 @@ Public Class clsJournalExport
                 gcsiClient.GeneralLedger.SetTradeDebtors_GLAccountID_GLLocationID(lDebtorsID, 0)
                 gcsiClient.GeneralLedger.SetTax_GLAccountID_GLLocationID(lTaxID, 0)
 
-                sDebtors = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.ManualChoice, "ICS_SALES").TextField1
-                sTax = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.ManualChoice, "ICS_CREDIT_NOTE").TextField1
-                sDailyCredit = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.ManualChoice, "Daily_Credit").TextField1
-                sDailySales = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.ManualChoice, "Daily_Sales").TextField1
-                sTaxCode = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.ManualChoice, "SI_GSTTS").TextField1
+                sDebtors = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.Code, "ICS_SALES").TextField1
+                sTax = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.Code, "ICS_CREDIT_NOTE").TextField1
+                sDailyCredit = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.Code, "Daily_Credit").TextField1
+                sDailySales = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.Code, "Daily_Sales").TextField1
+                sTaxCode = typConnection.prmParameters.GetParamClass("JOURNAL_EXPORT", SearchParam_SortByTypes.Code, "SI_GSTTS").TextField1
 
 
                 sMsg = "Declare @TypeID as bigint" & vbCrLf

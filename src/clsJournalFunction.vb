@@ -64,7 +64,7 @@ Public Class clsJournalFunction
         GetSQL_CreateJournal = ""
         Try
 
-            Dim lJournalApprovedStatusID As Long = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.Number, eJournalStatus, ManageParameters.SearchParam_SortByTypes.Code)
+            Dim lJournalApprovedStatusID As Long = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.NumField1, eJournalStatus, ManageParameters.SearchParam_SortByTypes.Code)
 
             GetSQL_CreateJournal &= " DECLARE  @JournalNo  AS NVARCHAR(50) "
             ' The value from GetJournalNo is placed unquoted inside the parentheses, so
@@ -129,7 +129,7 @@ Public Class clsJournalFunction
             oConnection = typConnection.dbcConnector
             Dim dtsBankAccount As DataSet = oConnection.GetDataSet(strQuery)
             Select Case oConnection.DatasetIsEmpty(dtsBankAccount)
-                Case TrueFalseErrorType.BooleanFalse
+                Case TrueFalseErrorType.False
                     With dtsBankAccount.Tables(0)
                         For i As Integer = 0 To .Rows.Count - 1
                             lGL_AccountID = Val(.Rows(i).Item("GL_AccountID").ToString)
@@ -172,7 +172,7 @@ Public Class clsJournalFunction
             ' is never merged with the new one.
             typJournal._DistributionDetail = New cls_FMS_DistributionDetail() {}
 
-            Dim lDocumentTypeID_Journal As Long = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.Number, DOCUMENT_REF_TYPE.eJournal, ManageParameters.SearchParam_SortByTypes.Code)
+            Dim lDocumentTypeID_Journal As Long = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, eDocumentReferenceType.Journal, ManageParameters.SearchParam_SortByTypes.Code)
 
             ' If the journal document type is not configured, the method returns False and leaves
             ' the distribution array empty.
@@ -474,7 +474,7 @@ Public Class clsJournalFunction
         ApproveJournal = False
         Try
             Dim lApproveStatusID As Long
-            lApproveStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.Number, eJournalReviewProcessStatus.Approved, ManageParameters.SearchParam_SortByTypes.Code)
+            lApproveStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.NumField1, eJournalReviewProcessStatus.Approved, ManageParameters.SearchParam_SortByTypes.Code)
             Dim strQuery As String = ""
 
             strQuery = clsJournalHeader.GetSQL_ApproveJournal(lJournalID, lApproveStatusID, lExistStatusID, typConnection)
@@ -491,7 +491,7 @@ Public Class clsJournalFunction
 
 
             If ApproveJournal Then
-                Dim typParam As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.Number, eJournalReviewProcessStatus.Approved)
+                Dim typParam As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_SortByTypes.NumField1, eJournalReviewProcessStatus.Approved)
                 ' The audit text is the description of the Approved parameter, not the status the
                 ' journal had before.
                 clsAuditLog.AuditLog(EnumAuditLog_SourceName.General_Journal, EnumAuditLog_Action.Edit, lJournalID, typParam.Description, typConnection)
@@ -507,7 +507,7 @@ Public Class clsJournalFunction
         UpdateJournalStatusToImported = False
         Try
             Dim lImportedStatusID As Long
-            lImportedStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.Number, eJournalReviewProcessStatus.Imported, ManageParameters.SearchParam_SortByTypes.Code)
+            lImportedStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", ManageParameters.SearchParam_Types.NumField1, eJournalReviewProcessStatus.Imported, ManageParameters.SearchParam_SortByTypes.Code)
             Dim strQuery As String = ""
 
             strQuery = clsJournalHeader.GetSQL_UpdateJournalStatus(lJournalID, lImportedStatusID, typConnection)
@@ -567,7 +567,7 @@ Public Class clsJournalFunction
             oConnection = typConnection.dbcConnector
             dtsData = oConnection.GetDataSet(strQuery)
             Select Case oConnection.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.BooleanFalse
+                Case TrueFalseErrorType.False
                     GetJournalNo = dtsData.Tables(0).Rows(0).Item("JournalNo").ToString
 
                 Case TrueFalseErrorType.Error

@@ -24,7 +24,7 @@ Public Class clsJournalHeader
         Try
             ' Only Error_True reports a failure. An empty result returns a header with default
             ' values and raises no error.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) <> Error_True Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) <> DBConnector.TrueFalseErrorType.Error Then
                 If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = False Then
 
                     ' An lRow past the last row throws, and the Catch below then returns the
@@ -605,7 +605,7 @@ Public Class clsJournalHeader
             dtsDeleteJournal = typConnection.dbcConnector.GetDataSet(StrSQL)
             ' Error_False here means the check query returned its row. Any other outcome stops
             ' before the delete.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDeleteJournal) = DBConnector.TrueFalseErrorType.Error_False Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDeleteJournal) = DBConnector.TrueFalseErrorType.False Then
                 If dtsDeleteJournal.Tables(0).Rows(0)(0) > 0 Then
                     Return False
                     'if still record exists then no need to delete the journal header.. just skip

@@ -41,10 +41,10 @@ Public Class clsJournalPosting
 
             Dim dstInfo As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstInfo)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True_
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.True
+                Case TrueFalseErrorType.False
                     sBatchNo = CStr(dstInfo.Tables(0).Rows(0)("BatchNo"))
             End Select
         Catch ex As Exception
@@ -268,13 +268,13 @@ Public Class clsJournalPosting
             dstInfo = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstInfo)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Function
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
 
                     ' Header columns repeat on every joined row, so the first row is enough.
                     With dstInfo.Tables(0).Rows(0)
@@ -655,7 +655,7 @@ Public Class clsJournalPosting
                         'If this is tax category, add it to the total tax amount
                         If .BASCategoryID > 0 AndAlso CDbl(clsParamVar.GetValue(typConnection, _
                                                               "BAS_CATEGORY", _
-                                                              ManageParameters.ReturnTypes.TaxFlag, _
+                                                              ManageParameters.ReturnTypes.ID, _
                                                               .BASCategoryID)) = 1 Then
                             decTotalTaxAmount += decBASAmount
                         End If
@@ -710,7 +710,7 @@ Public Class clsJournalPosting
                     ' GST-free, with no GST.
                     If CDbl(clsParamVar.GetValue(typConnection, _
                                        "BAS_CATEGORY", _
-                                       ManageParameters.ReturnTypes.TaxFlag, _
+                                       ManageParameters.ReturnTypes.ID, _
                                        lBASID)) = 0 Then
 
                         .GrossAmount = decBASAmount
@@ -771,17 +771,17 @@ Public Class clsJournalPosting
         Try
             _lStatusID_Posted = _
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
-                                                             SearchParam_Types.ExactCode, _
+                                                             SearchParam_Types.NumField1, _
                                                              enumJournal_ReviewProcessStatusID.Posted, _
                                                              SearchParam_SortByTypes.Description)
             _lStatusID_Correcting = _
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
-                                                             SearchParam_Types.ExactCode, _
+                                                             SearchParam_Types.NumField1, _
                                                              enumJournal_ReviewProcessStatusID_Search.Correcting, _
                                                              SearchParam_SortByTypes.Description)
             _lStatusID_CorrectingPosted = _
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
-                                                             SearchParam_Types.ExactCode, _
+                                                             SearchParam_Types.NumField1, _
                                                              enumJournal_ReviewProcessStatusID_Search.CorrectingPosted, _
                                                              SearchParam_SortByTypes.Description)
 

@@ -17,22 +17,22 @@ Public Class clsJournalStatus
             Select Case eStatus
                 Case eJournalStatus.Cancelled
                     If _lJournalStatus_Cancel = 0 Then
-                        _lJournalStatus_Cancel = typConnection.prmParameters.GetParamID("JOURNAL_STATUS", ManageParameters.SearchParam_Types.extract, 1, ManageParameters.SearchParam_SortByTypes.Value)
+                        _lJournalStatus_Cancel = typConnection.prmParameters.GetParamID("JOURNAL_STATUS", ManageParameters.SearchParam_Types.NumField1, 1, ManageParameters.SearchParam_SortByTypes.Value)
                     End If
                     JournalStatusID = _lJournalStatus_Cancel
                 Case eJournalStatus.Distributed
                     If _lJournalStatus_Distributed = 0 Then
-                        _lJournalStatus_Distributed = typConnection.prmParameters.GetParamID("JOURNAL_STATUS", ManageParameters.SearchParam_Types.extract, 3, ManageParameters.SearchParam_SortByTypes.Value)
+                        _lJournalStatus_Distributed = typConnection.prmParameters.GetParamID("JOURNAL_STATUS", ManageParameters.SearchParam_Types.NumField1, 3, ManageParameters.SearchParam_SortByTypes.Value)
                     End If
                     JournalStatusID = _lJournalStatus_Distributed
                 Case eJournalStatus.Entered
                     If _lJournalStatus_Entered = 0 Then
-                        _lJournalStatus_Entered = typConnection.prmParameters.GetParamID("JOURNAL_STATUS", ManageParameters.SearchParam_Types.extract, 0, ManageParameters.SearchParam_SortByTypes.Value)
+                        _lJournalStatus_Entered = typConnection.prmParameters.GetParamID("JOURNAL_STATUS", ManageParameters.SearchParam_Types.NumField1, 0, ManageParameters.SearchParam_SortByTypes.Value)
                     End If
                     JournalStatusID = _lJournalStatus_Entered
                 Case eJournalStatus.Updated
                     If _lJournalStatus_Update = 0 Then
-                        _lJournalStatus_Update = typConnection.prmParameters.GetParamID("JOURNAL_STATUS", ManageParameters.SearchParam_Types.extract, 2, ManageParameters.SearchParam_SortByTypes.Value)
+                        _lJournalStatus_Update = typConnection.prmParameters.GetParamID("JOURNAL_STATUS", ManageParameters.SearchParam_Types.NumField1, 2, ManageParameters.SearchParam_SortByTypes.Value)
                     End If
                     JournalStatusID = _lJournalStatus_Update
                 Case Else

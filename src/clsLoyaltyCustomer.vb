@@ -17,10 +17,10 @@ Public Class clsLoyaltyCustomer
         Dim lstReturn As New List(Of cls_LoyaltyCustomer)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ERROR
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                Case TrueFalseErrorType.TRUE_
-                Case TrueFalseErrorType.FALSE_
+                Case TrueFalseErrorType.True
+                Case TrueFalseErrorType.False
                     For Each rowData As DataRow In dtsDataset.Tables(0).Rows
                         Dim typNew As New cls_LoyaltyCustomer
                         typNew.ID = rowData("ID")
@@ -395,12 +395,12 @@ Public Class clsLoyaltyCustomer
             Dim dtsInfo As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsInfo)
-                Case TrueFalseErrorType.ERROR
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, vbCritical)
                     Return False
-                Case TrueFalseErrorType.TRUE_
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.FALSE_
+                Case TrueFalseErrorType.False
                     ' Two rows mean the text is ambiguous, so the result is treated as not found
                     ' rather than picking one.
                     If dtsInfo.Tables(0).Rows.Count > 1 Then Return False
@@ -427,12 +427,12 @@ Public Class clsLoyaltyCustomer
             sSQL = GetSQL_LoyaltyCustomer(typConnection, " WHERE [Code] = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND [ID] <> " & lExceptID)
             Dim dtsInfo As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsInfo)
-                Case TrueFalseErrorType.ERROR
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return False
-                Case TrueFalseErrorType.FALSE_
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.TRUE_
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception

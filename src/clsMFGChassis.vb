@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports LANTAVIA_Enums
+Imports ICS_Enums
 Imports DBConnector
 Imports AdvancedTextBox
 
@@ -400,7 +400,7 @@ Public Class clsMFGChassis
                     sSQLQuery &= ", [ProductID] = " & .SalesOrderLines(iLine).ProductID
                     sSQLQuery &= ", [SalesOrderLineID] = " & .SalesOrderLines(iLine).ID
                 End If
-                If iLine = LANTAVIA_Enums.eMLConst.Clear Then
+                If iLine = ICS_Enums.eMLConst.Clear Then
                     sSQLQuery &= ", [SalesOrderLineID] = 0 "
                 End If
 
@@ -669,17 +669,17 @@ Public Class clsMFGChassis
                 iLine = eMLConst.Clear
                 ' The status written comes from clsParamVar.GetID, not from the cached fields
                 ' above, which only serve as the existence check.
-                lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", LANTAVIA_Enums.ChassisStatus.InStock, ManageParameters.ReturnTypes.Numfield1, False)
+                lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", ICS_Enums.ChassisStatus.InStock, ManageParameters.ReturnTypes.Numfield1, False)
             Else
                 If bCreateInvoice Then
-                    lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", LANTAVIA_Enums.ChassisStatus.Sold, ManageParameters.ReturnTypes.Numfield1, False)
+                    lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", ICS_Enums.ChassisStatus.Sold, ManageParameters.ReturnTypes.Numfield1, False)
                 Else
                     ' The order-level FlagField2 set to Yes picks consignment; any other value
                     ' leaves the chassis in stock.
                     If typSalesOrder.FlagField2 = YesNoType.Yes Then
-                        lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", LANTAVIA_Enums.ChassisStatus.OnConsignment, ManageParameters.ReturnTypes.Numfield1, False)
+                        lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", ICS_Enums.ChassisStatus.OnConsignment, ManageParameters.ReturnTypes.Numfield1, False)
                     Else
-                        lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", LANTAVIA_Enums.ChassisStatus.InStock, ManageParameters.ReturnTypes.Numfield1, False)
+                        lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", ICS_Enums.ChassisStatus.InStock, ManageParameters.ReturnTypes.Numfield1, False)
                     End If
 
                 End If

@@ -16,9 +16,9 @@ Public Class clsMFGFloorPlan
         Dim typMFG_FloorPlan As New cls_MFG_FloorPlan
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     'do nothing
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         ' ID, Active, CreatedBy and LastUpdatedBy are assigned without a DBNull
                         ' check, so a NULL in any of them throws and ends up in the Catch.
@@ -35,7 +35,7 @@ Public Class clsMFGFloorPlan
                         typMFG_FloorPlan.LastUpdatedBy = .Item("LastUpdatedBy")
                         If IsDBNull(.Item("LastUpdatedDate")) = False Then typMFG_FloorPlan.LastUpdatedDate = .Item("LastUpdatedDate")
                     End With
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                     typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
@@ -59,12 +59,12 @@ Public Class clsMFGFloorPlan
             sSQL += " AND ID <> " & lExceptID
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                     typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     Return True
             End Select
         Catch ex As Exception
@@ -280,13 +280,13 @@ Public Class clsMFGFloorPlan
             End If
             dtsDataset = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                     chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     ' More than one row with the same Code is ambiguous, so no values are
                     ' returned.
                     If dtsDataset.Tables(0).Rows.Count > 1 Then Return False

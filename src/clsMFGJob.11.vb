@@ -75,7 +75,7 @@ Partial Public Class clsMFGJob
 
             ' Any result other than No, whether empty or an error, is treated as having no
             ' negative stock.
-            If _dbcConnector.DatasetIsEmpty(dtsNeg) <> DBConnector.TrueFalseErrorType.No Then
+            If _dbcConnector.DatasetIsEmpty(dtsNeg) <> DBConnector.TrueFalseErrorType.False Then
                 MFGJobNegativeStock = 0
                 Exit Function
             End If

@@ -3,9 +3,9 @@ Imports System.Windows.Forms
 Imports CentralHandlerLibrary.Handler
 Imports CentralHandlerLibrary.Mail
 Imports DBConnector.DBEnums
-Imports DBConnector.iDatabaseInterface
+Imports DBConnector
 Imports ManageParameters
-Imports AdvancedTextBox.iGetDetails
+Imports iGetDetails = AdvancedTextBox.iGetDetails
 Imports AdvancedTextBox
 Imports System.Web
 

@@ -55,15 +55,15 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             Dim bWithDates As Object = False
 
 
-            Dim lJobStatusInProductionID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 5, ReturnTypes.Mblnid, False)
-            Dim lJobStatusCancelledID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.Mblnid, False)
-            Dim lNotJobStatusScheduledID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 3, ReturnTypes.Mblnid, False)
+            Dim lJobStatusInProductionID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 5, ReturnTypes.NumField1, False)
+            Dim lJobStatusCancelledID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.NumField1, False)
+            Dim lNotJobStatusScheduledID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 3, ReturnTypes.NumField1, False)
             Dim dOffsetDays As Decimal = 0
 
             Dim typDefaults As New clsDefaultValueVar(_typConnection, "WORK_CENTRE")
             ' Offsets are used only when the WORK_CENTRE default USE_OFFSET_DAYS equals the yes
             ' value.
-            Dim bUseOffsetDays As Boolean = CLng(Val(typDefaults.GetValue("USE_OFFSET_DAYS", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Myesno, ReturnTypes.Mblnvalue)
+            Dim bUseOffsetDays As Boolean = CLng(Val(typDefaults.GetValue("USE_OFFSET_DAYS", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID)
 
             ' Check if any WOrks Centres where chnaged. 
             sSQL0 = "SELECT TOP 1 ID, TopmostJobID FROM MFG_Job "
@@ -76,7 +76,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             sSQL0 &= " OR (ScheduledStartDate <= '" & Format(Date.Today, "yyyy/MM/dd") & "'"
             sSQL0 &= " AND RequireDateRecalc = 0 ))"
             dtsJobs = _dbcConnector.GetDataSet(sSQL0)
-            If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.MFalse Then
+            If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.False Then
                 sSQL0 = "UPDATE MFG_Job SET "
                 sSQL0 &= " RequireDateRecalc = 0 "
                 ' Only rows whose TopMostJobID matches are cleared. When lJobID is a sub-job, its
@@ -98,7 +98,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                 sSQL0 &= " AND StatusID <> " & lJobStatusInProductionID
                 sSQL0 &= " AND StatusID <> " & lJobStatusCancelledID
                 dtsJobs = _dbcConnector.GetDataSet(sSQL0)
-                If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.MFalse Then bWithDates = True
+                If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.False Then bWithDates = True
                 If bWithDates = False Then
                     ' no need to recalc dates
                     UpdateMFG_Job_WorkCentres = False
@@ -111,13 +111,13 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             lPrevJobID = 0
             ' When bTestIfDateRecalcNeeded is False, dtsJobs is still the empty result of the
             ' first query. lPrevJobID then falls back to lJobID, which is treated as the top job.
-            If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.MFalse Then lPrevJobID = dtsJobs.Tables(0).Rows(0).Item("TopmostJobId")
+            If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.False Then lPrevJobID = dtsJobs.Tables(0).Rows(0).Item("TopmostJobId")
             If lPrevJobID = 0 Then lPrevJobID = lJobID
 
             typTopJob = GetMFG_Job(lPrevJobID, True, False) 'gets demiension , expected delvery date etc.
             sSQL0 = "SELECT ProductTypeID from Product WHERE ID = " & typTopJob.ProductID
             dtsJobs = _dbcConnector.GetDataSet(sSQL0)
-            If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.MFalse Then
+            If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.False Then
                 lProductTypeID = dtsJobs.Tables(0).Rows(0).Item("ProductTypeID")
             End If
 
@@ -136,7 +136,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             ' sorts before its sub-jobs' numbers.
             sSQL0 &= " ORDER BY JobNumber "
             dtsJobs = _dbcConnector.GetDataSet(sSQL0)
-            If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.MFalse Then
+            If _dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.False Then
                 For Each drwJobs As DataRow In dtsJobs.Tables(0).Rows
                     lSubJobID = drwJobs.Item(0)
                     lParentJobID = drwJobs.Item(1)
@@ -149,7 +149,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                     lOffsetIsStartDate = 0
 
                     typSubJob = GetMFG_Job(lSubJobID, True, False)
-                    typSubJob.UseParentWorkCentre = TrueFalseType.MFalse
+                    typSubJob.UseParentWorkCentre = YesNoType.No
 
                     ' Only the requested job falls back to its own work centre when its routing
                     ' detail gives none. Other jobs inherit from their parent first.
@@ -163,7 +163,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                         End If
                         If lNewWorkCentreID1 = 0 Then
                             lNewWorkCentreID1 = typParentJob.WorkCentreID
-                            If lNewWorkCentreID1 > 0 Then typSubJob.UseParentWorkCentre = TrueFalseType.MTrue
+                            If lNewWorkCentreID1 > 0 Then typSubJob.UseParentWorkCentre = YesNoType.Yes
                         End If
                     End If
 
@@ -173,10 +173,10 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                     sSQL0 &= " AND ProductID = " & typSubJob.ProductID
                     sSQL0 &= " AND WorkCentreID > 0"
                     dtsJobProc = _dbcConnector.GetDataSet(sSQL0)
-                    If _dbcConnector.DatasetIsEmpty(dtsJobProc) = TrueFalseErrorType.MFalse Then
+                    If _dbcConnector.DatasetIsEmpty(dtsJobProc) = TrueFalseErrorType.False Then
                         For Each drwJobProc As DataRow In dtsJobProc.Tables(0).Rows
                             lNewWorkCentreID1 = drwJobProc.Item(0)
-                            typSubJob.UseParentWorkCentre = TrueFalseType.MTrue
+                            typSubJob.UseParentWorkCentre = YesNoType.Yes
                         Next
                     End If
 
@@ -187,11 +187,11 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                     sSQL0 &= " WHERE JObID = " & typParentJob.BOMID
                     sSQL0 &= " AND ProductID = " & typSubJob.ProductID
                     dtsJobProc = _dbcConnector.GetDataSet(sSQL0)
-                    If _dbcConnector.DatasetIsEmpty(dtsJobProc) = TrueFalseErrorType.MFalse Then
+                    If _dbcConnector.DatasetIsEmpty(dtsJobProc) = TrueFalseErrorType.False Then
                         For Each drwJobProc As DataRow In dtsJobProc.Tables(0).Rows
                             lJobProcID = drwJobProc.Item(0)
                             lOldWorkCentreID1 = drwJobProc.Item(1)
-                            typSubJob.UseParentWorkCentre = TrueFalseType.MTrue
+                            typSubJob.UseParentWorkCentre = YesNoType.Yes
                         Next
                     End If
 
@@ -235,14 +235,14 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
 
                     With typSubJob
                         .WorkCentreID = lNewWorkCentreID1
-                        .RequireDateRecalc = TrueFalseType.MFalse
+                        .RequireDateRecalc = YesNoType.No
                         ' A nonzero OffsetStages takes dates from another top-level job instead of
                         ' counting days. Example: top job sequence 40 and OffsetStages 3 look for
                         ' the uncancelled top-level job with sequence 43 and the same product
                         ' type.
                         If dOffsetDaysRemaining <> 0 And typSubJob.ID <> lPrevJobID Then
                             ' Find Top Job..in this sub Job.
-                            .RequireDateRecalc = TrueFalseType.MTrue
+                            .RequireDateRecalc = YesNoType.Yes
                             If typTopJob.ProductionSequence > 0 Then
                                 lNewJobID = 0
                                 sSQL0 = " SELECT TOP 1 JOB.ID "
@@ -251,9 +251,9 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                                 sSQL0 &= " WHERE JOB.ProductionSequence = " & typTopJob.ProductionSequence + dOffsetDaysRemaining
                                 sSQL0 &= " AND JOB.TopmostJobID = JOB.ID "
                                 sSQL0 &= " AND PRD.ProductTypeID = " & lProductTypeID
-                                sSQL0 &= " AND Job.StatusID <> " & clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.Mblnid, False)
+                                sSQL0 &= " AND Job.StatusID <> " & clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.NumField1, False)
                                 dtsJobProc = _dbcConnector.GetDataSet(sSQL0)
-                                If _dbcConnector.DatasetIsEmpty(dtsJobProc) = TrueFalseErrorType.MFalse Then
+                                If _dbcConnector.DatasetIsEmpty(dtsJobProc) = TrueFalseErrorType.False Then
                                     lNewJobID = dtsJobProc.Tables(0).Rows(0).Item("ID")
                                 End If
 
@@ -271,7 +271,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                                     End If
                                     .ScheduledFinishDate = .ScheduledStartDate
                                     .DateRequired = .ScheduledFinishDate
-                                    .RequireDateRecalc = TrueFalseType.MFalse
+                                    .RequireDateRecalc = YesNoType.No
 
                                 End If
                             End If
@@ -338,7 +338,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             sSQL0 &= " AND WorkCentreID > 0 "
 
             Dim dtsBOM As DataSet = _dbcConnector.GetDataSet(sSQL0)
-            If _dbcConnector.DatasetIsEmpty(dtsBOM) = TrueFalseErrorType.MFalse Then
+            If _dbcConnector.DatasetIsEmpty(dtsBOM) = TrueFalseErrorType.False Then
                 ' Only the first row is used if several top-level BOM processes have a centre.
                 GetJobWorkCentreID = dtsBOM.Tables(0).Rows(0).Item(0)
             End If
@@ -353,7 +353,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                 sSQL0 &= " AND (JPR.Jobid = " & lJOBID & " OR JOB.ParentJobID = " & lJOBID & ")"
 
                 dtsBOM = _dbcConnector.GetDataSet(sSQL0)
-                If _dbcConnector.DatasetIsEmpty(dtsBOM) = TrueFalseErrorType.MFalse Then
+                If _dbcConnector.DatasetIsEmpty(dtsBOM) = TrueFalseErrorType.False Then
                     GetJobWorkCentreID = dtsBOM.Tables(0).Rows(0).Item("WorkCentreID")
                 End If
             End If
@@ -379,7 +379,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             sSQL0 &= " AND WorkCentreID > 0 "
 
             Dim dtsBOM As DataSet = typConnection.dbcConnector.GetDataSet(sSQL0)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsBOM) = TrueFalseErrorType.MFalse Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsBOM) = TrueFalseErrorType.False Then
                 GetJobWorkCentreID = dtsBOM.Tables(0).Rows(0).Item(0)
             End If
 
@@ -393,7 +393,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                 sSQL0 &= " AND (JPR.Jobid = " & lJOBID & " OR JOB.ParentJobID = " & lJOBID & ")"
 
                 dtsBOM = typConnection.dbcConnector.GetDataSet(sSQL0)
-                If typConnection.dbcConnector.DatasetIsEmpty(dtsBOM) = TrueFalseErrorType.MFalse Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dtsBOM) = TrueFalseErrorType.False Then
                     GetJobWorkCentreID = dtsBOM.Tables(0).Rows(0).Item("WorkCentreID")
                 End If
             End If
@@ -440,8 +440,8 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             Dim dtsJob As DataSet
 
             Dim lStatusID As Long = typMFG_Job.StatusID
-            Dim lStatusCompletedID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ReturnTypes.Mblnid, False)
-            Dim lJobStatusCompleted As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ReturnTypes.Mblnid, False)
+            Dim lStatusCompletedID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ReturnTypes.NumField1, False)
+            Dim lJobStatusCompleted As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ReturnTypes.NumField1, False)
 
             Dim typDefaults As New clsDefaultValueVar(typConnection, "MFG_JOB")
 
@@ -460,11 +460,11 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                 ' When runs are numbered by product, a top-level job takes the largest run number
                 ' found and sub-jobs reuse the top job's. Any error here is ignored and the
                 ' supplied run number is kept.
-                If CLng(Val(typDefaults.GetValue("RUN_NO_BY_PRODUCT", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Myesno, ReturnTypes.Mblnvalue) Then
+                If CLng(Val(typDefaults.GetValue("RUN_NO_BY_PRODUCT", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID) Then
                     If iLevel <= 0 Then
                         sSQL0 = GetSQL_LargestRunNo(typMFG_Job.ProductID, typMFG_Job.RunNumber)
                         dtsJob = typConnection.dbcConnector.GetDataSet(sSQL0)
-                        If typConnection.dbcConnector.DatasetIsEmpty(dtsJob) = TrueFalseErrorType.MFalse Then
+                        If typConnection.dbcConnector.DatasetIsEmpty(dtsJob) = TrueFalseErrorType.False Then
                             typMFG_Job.RunNumber = dtsJob.Tables(0).Rows(0).Item("RunNumber").ToString
                         End If
                     Else
@@ -485,7 +485,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                     If sJobNumber > " " Then
                         sSQL0 = "SELECT JobNumber FROM MFG_Job WHERE JobNumber = '" & Replace(sJobNumber, "'", "''") & "'"
                         dtsJob = typConnection.dbcConnector.GetDataSet(sSQL0)
-                        If typConnection.dbcConnector.DatasetIsEmpty(dtsJob) = TrueFalseErrorType.MFalse Then
+                        If typConnection.dbcConnector.DatasetIsEmpty(dtsJob) = TrueFalseErrorType.False Then
                             sJobNumber = " "
                         End If
                     End If
@@ -505,7 +505,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                     sJobNumber = _sParentJobNumber0 & "-" & Format(iLevel, "#0")
                     sSQL0 = clsCommonFunctions.GenerateNumber(typConnection, "MFG_JOB_SUB", sJobNumber, "", False, "", 0, False)
                     dtsJob = typConnection.dbcConnector.GetDataSet(sSQL0)
-                    If typConnection.dbcConnector.DatasetIsEmpty(dtsJob) = TrueFalseErrorType.MFalse Then sJobNumber = dtsJob.Tables(0).Rows(0).Item(0).ToString
+                    If typConnection.dbcConnector.DatasetIsEmpty(dtsJob) = TrueFalseErrorType.False Then sJobNumber = dtsJob.Tables(0).Rows(0).Item(0).ToString
                 End If
             Catch ex As Exception
             End Try

@@ -29,7 +29,7 @@ Partial Public Class clsMFGJob
                 Dim clsDV As clsDefaultValueVar = New clsDefaultValueVar(typConnection, "WORK_CENTRE")
                 ' OFFSET DAYS ARE ON ONLY WHEN THE WORK CENTRE DEFAULT EQUALS THE NUMERIC VALUE OF
                 ' YES. ANY OTHER VALUE LEAVES THEM OFF.
-                If clsDV.GetValue_DefaultValue("USE_OFFSET_DAYS") = CDbl(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.TV_VALUE)) Then
+                If clsDV.GetValue_DefaultValue("USE_OFFSET_DAYS") = CDbl(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID)) Then
                     bUseOffsetDays = True
                 End If
 
@@ -124,7 +124,7 @@ Partial Public Class clsMFGJob
             sSQL &= " ORDER BY PRC.ID DESC "
 
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.RETURN_FALSE Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
                 lReturn = dsData.Tables(0).Rows(0).Item("JobID").ToString
             End If
 
@@ -174,8 +174,8 @@ Partial Public Class clsMFGJob
 
             ' STATUS ENUM 2 IS USED FOR THE NEW JOB. ENUM -1 IS THE CANCELLED STATUS, LEFT OUT OF
             ' THE PROCESS LEVEL CHECK.
-            lMFGStatusNew = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", 2, ReturnTypes.TV_ID, False)
-            lMFGStatusCancelled = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.TV_ID, False)
+            lMFGStatusNew = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", 2, ReturnTypes.NumField1, False)
+            lMFGStatusCancelled = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.NumField1, False)
 
             Dim lWorkCentreID As Long = 0
 
@@ -192,7 +192,7 @@ Partial Public Class clsMFGJob
                 ' STILL COUNTS AS EXISTING.
                 sSQL = "SELECT MFG_Job.ID from MFG_Job where ProductID = " & lProductID & " AND ChassisID = " & lChassisID
                 dsData = typConnection.dbcConnector.GetDataSet(sSQL)
-                If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.RETURN_FALSE Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
                     ' JOB EXISTS - EXIT
                     Return True
                 End If
@@ -205,7 +205,7 @@ Partial Public Class clsMFGJob
                 sSQL &= " AND JOB.StatusID <> " & lMFGStatusCancelled
 
                 dsData = typConnection.dbcConnector.GetDataSet(sSQL)
-                If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.RETURN_FALSE Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
                     ' JOB EXISTS - EXIT
                     Return True
                 End If
@@ -218,7 +218,7 @@ Partial Public Class clsMFGJob
                 sSQL &= " where ProductID = " & lProductID & " AND SalesOrderLineID = " & lSalesOrderLineID
 
                 dsData = typConnection.dbcConnector.GetDataSet(sSQL)
-                If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.RETURN_FALSE Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
                     ' JOB EXISTS - EXIT
                     Return True
                 End If
@@ -236,7 +236,7 @@ Partial Public Class clsMFGJob
             ' AMONG JOBS WITH ChassisID = 0.
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.RETURN_FALSE Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
                 ' MAX RETURNS ONE NULL ROW WHEN NOTHING MATCHES, SO THE REFERENCE STAYS EMPTY.
                 If Not IsDBNull(dsData.Tables(0).Rows(0).Item(0)) Then
                     sRunReference = dsData.Tables(0).Rows(0).Item(0)
@@ -434,7 +434,7 @@ ExitProc:
             Dim lProductDefaultRouting As Long = 0
             sSQL = clsRoutingDetail.GetSQL_GetProductDefaultRoutingID(typMFGJOb.ProductID, typConnection, 0)
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.RETURN_FALSE Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
                 ' ONLY THE FIRST ROW'S ID IS USED WHEN SEVERAL ROWS COME BACK.
                 lProductDefaultRouting = dsData.Tables(0).Rows(0)("ID")
             End If
@@ -546,7 +546,7 @@ ExitProc:
             typJob = GetMFG_Job(lJobID, False, True)
 
             ' REQUIRES JOB TO BE FABRICATED
-            If typJob.StatusID <> clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ReturnTypes.TV_ID, False) Then
+            If typJob.StatusID <> clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ReturnTypes.NumField1, False) Then
 
                 _chlHandler.MLMsg_Handler("clsMFGJob_4", MsgBoxStyle.Exclamation)
                 Return False
@@ -572,7 +572,7 @@ ExitProc:
 
                     ' AND SET STATUS TO UNCONFIREMD
                     If bReturn Then
-                        sSQL = GetSQL_UpdateStatus(typJob.ID, clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 2, ReturnTypes.TV_ID, False))
+                        sSQL = GetSQL_UpdateStatus(typJob.ID, clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 2, ReturnTypes.NumField1, False))
 
                         bReturn = .ExecTransaction(sSQL)
                     End If
@@ -619,11 +619,11 @@ ExitProc:
 
             typJob = GetMFG_Job(lJobID, False, True)
 
-            If typJob.StatusID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ReturnTypes.TV_ID, False) Then
+            If typJob.StatusID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ReturnTypes.NumField1, False) Then
                 bCancelled = True
             End If
 
-            If typJob.StatusID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.TV_ID, False) Then
+            If typJob.StatusID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.NumField1, False) Then
 
                 ' ALREADY CANCELLED COUNTS AS SUCCESS ONLY WHEN THE CALLER ASKS FOR IT. OTHERWISE
                 ' THE NEXT CHECK REJECTS IT.
@@ -633,7 +633,7 @@ ExitProc:
 
             End If
 
-            If typJob.StatusID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.TV_ID, False) Then
+            If typJob.StatusID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.NumField1, False) Then
 
                 _chlHandler.MLMsg_Handler("clsMFGJob_4", MsgBoxStyle.Exclamation)
                 Return False
@@ -660,7 +660,7 @@ ExitProc:
             End If
 
             ' 20131111 IN A SUBJOB CASE MORE THAN 1 JOB CAN BE PROCESSED AT ANY TIME
-            iOldStatus = clsParamVar.GetEnum(_typConnection, "MFG_JOB_STATUS", typJob.StatusID, ReturnTypes.TV_ID, False)
+            iOldStatus = clsParamVar.GetEnum(_typConnection, "MFG_JOB_STATUS", typJob.StatusID, ReturnTypes.NumField1, False)
 
             ' REQUIRES JOB TO BE FABRICATED OR CONFIRMED IF SPECIAL JOB
             bCancelled = False
@@ -678,7 +678,7 @@ ExitProc:
 
             ' APPENDED SO THE ROLLBACK AND THE STATUS CHANGE RUN TOGETHER IN ONE
             ' CompleteTransaction CALL.
-            sSQL &= GetSQL_UpdateStatus(typJob.ID, clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.TV_ID, False))
+            sSQL &= GetSQL_UpdateStatus(typJob.ID, clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", -1, ReturnTypes.NumField1, False))
 
             Return clsCommonFunctions.CompleteTransaction(_typConnection, sSQL)
 

@@ -39,8 +39,8 @@ Partial Public Class clsMFGJob
                 typJob.Processes = {}
             End If
 
-            eNewStatus = clsParamVar.GetEnum(_typConnection, "MFG_JOB_STATUS", typJob.StatusID, ManageParameters.ReturnTypes.EnumValue, False)
-            eOldStatus = clsParamVar.GetEnum(_typConnection, "MFG_JOB_STATUS", typJob._PreviousStatusID, ManageParameters.ReturnTypes.EnumValue, False)
+            eNewStatus = clsParamVar.GetEnum(_typConnection, "MFG_JOB_STATUS", typJob.StatusID, ManageParameters.ReturnTypes.NumField1, False)
+            eOldStatus = clsParamVar.GetEnum(_typConnection, "MFG_JOB_STATUS", typJob._PreviousStatusID, ManageParameters.ReturnTypes.NumField1, False)
 
             ' The rollback uses the old status's forecast flag and the commit uses the new one. A
             ' job moving into or out of Forecast therefore reverses the Fcst columns it filled

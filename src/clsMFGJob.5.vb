@@ -343,7 +343,7 @@ Partial Public Class clsMFGJob
 							arrWarehouses.Add(.WarehouseID, clsWarehouse.GetWarehouse(_typConnection, .WarehouseID, True, False))
 						End If
 						'Indicate if the warehouse is bin inventory management or not
-						If arrWarehouses(.WarehouseID).SingleBinProduct = DBConnector.YesNoType.ICSYES Then
+						If arrWarehouses(.WarehouseID).SingleBinProduct = DBConnector.YesNoType.Yes Then
 							'Need the bin id
 							If arrWMS_Bins(.WarehouseID) Is Nothing Then
 								sSQL = " WHERE WarehouseID = " & .WarehouseID
@@ -421,7 +421,7 @@ Partial Public Class clsMFGJob
 				' document date.
 				For lLineCnt = 0 To typMFGJob.CompletionPartsUsed.Count - 1
 					' Non-inventory parts carry no stock and get no transaction.
-					If typMFGJob.CompletionPartsUsed(lLineCnt)._NonInventoryItem = DBConnector.YesNoType.ICSNO Then
+					If typMFGJob.CompletionPartsUsed(lLineCnt)._NonInventoryItem = DBConnector.YesNoType.No Then
 
 						lArrSTIdx = arrSTrans.Count
 						arrSTrans.Add(New cls_WMS_StockTransaction)
@@ -573,7 +573,7 @@ Partial Public Class clsMFGJob
 				With arrProductCosts(lLineCnt)
 					'Batch Adjust costing formula is not accurate
 					' Sum the 2 product types mat cost and exter cost and labour/ovr
-					If dtvParts.Item(lLineCnt)("MakeProduct") = YesNoType.ICSYES Then	'BUG 14286,14943 Use Make Product fields from MFG_Job table
+					If dtvParts.Item(lLineCnt)("MakeProduct") = YesNoType.Yes Then	'BUG 14286,14943 Use Make Product fields from MFG_Job table
 						' Made products add all four cost components. Other parts put their whole
 						' CostPrice into material. Each line is rounded to 6 decimals before it is
 						' summed.
@@ -628,7 +628,7 @@ Partial Public Class clsMFGJob
 				sSqlCmd &= " WHERE ID = " & typMFGJob.ID & vbNewLine
 				sSqlCmd &= " UPDATE MFG_TimeCard "
 				' Marks the job's time cards as already costed.
-				sSqlCmd &= " SET UpdatedFlag = " & YesNoType.ICSYES
+				sSqlCmd &= " SET UpdatedFlag = " & YesNoType.Yes
 				sSqlCmd &= " WHERE JobID = " & typMFGJob.ID & vbNewLine
 			End With
 

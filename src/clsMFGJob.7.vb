@@ -151,12 +151,12 @@ Partial Public Class clsMFGJob
             sSQL = sSQL & " LEFT JOIN [MFG_BOM] ON [MFG_BOM].[ID] = [MFG_Job].[BOMID]"
 
 
-            If eSearch = AdvancedTextBox.eSearchField.SearchID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE [MFG_Job].[ID] = " & lID
             Else
                 sSQL = sSQL & " WHERE "
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.SearchCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL = sSQL & " JobNumber = " & _dbcConnector.Str2SQL(sCode)
                 End Select
             End If

@@ -77,7 +77,7 @@ Partial Public Class clsMFGJob
 
             'Test the returned dataset
             Select Case _dbcConnector.DatasetIsEmpty(dsMFGJob)
-                Case TrueFalseErrorType.TF_ERROR_On_Open
+                Case TrueFalseErrorType.Error
                     _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     ' A failed open returns an empty view with the same two columns, so callers
                     ' can read ProductID and SOHQuantity either way.
@@ -237,7 +237,7 @@ Partial Public Class clsMFGJob
 
     Public Sub UnlockJob(ByVal lJobID As Long)
         Try
-            clsRecordLock.UnLockRecord(_prmParam.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.GridSearchParams, RecordLock.Job_MFG), lJobID, _typConnection)
+            clsRecordLock.UnLockRecord(_prmParam.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, eRecordLockType.Job_MFG), lJobID, _typConnection)
         Catch ex As Exception
             _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -257,14 +257,14 @@ Partial Public Class clsMFGJob
             dsPutAway = _dbcConnector.GetDataSet(strSQL)
             'Test the returned dataset
             Select Case _dbcConnector.DatasetIsEmpty(dsPutAway)
-                Case TrueFalseErrorType.TF_ERROR_On_Open
+                Case TrueFalseErrorType.Error
                     _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return True
 
-                Case TrueFalseErrorType.TF_No_Records
+                Case TrueFalseErrorType.True
                     Return True
 
-                Case TrueFalseErrorType.TF_Records
+                Case TrueFalseErrorType.False
                     Return False
 
             End Select
@@ -303,8 +303,8 @@ Partial Public Class clsMFGJob
             End If
             If IsNothing(typJobProcesses) OrElse typJobProcesses.Count < 1 Then Return lstSubJobs
             For i As Integer = 0 To typJobProcesses.Count - 1
-                If typJobProcesses(i).OtherBOMID < 1 Or Not typJobProcesses(i).DebitAssemblyOnly = DBConnector.YesNoType.YNT_YES Then Continue For
-                If typJobProcesses(i).DebitAssemblyOnly = YesNoType.YNT_YES Then
+                If typJobProcesses(i).OtherBOMID < 1 Or Not typJobProcesses(i).DebitAssemblyOnly = DBConnector.YesNoType.Yes Then Continue For
+                If typJobProcesses(i).DebitAssemblyOnly = YesNoType.Yes Then
                     lRoutingID = clsRoutingDetail.GetProductDefaultRoutingID(_typConnection, typJobProcesses(i).ProductID, 0)
                     If lRoutingID = 0 Then
                         ' If the product has no default routing, one is created. If that fails,
@@ -365,17 +365,17 @@ Partial Public Class clsMFGJob
                             .SpecialJobFlag = typJob.SpecialJobFlag
                             .OutstandingQuantity = .Quantity
                             .WorkCentreID = typJobProcesses(i).WorkCentreID
-                            .UseParentWorkCentre = YesNoType.YNT_YES
+                            .UseParentWorkCentre = YesNoType.Yes
                             ' The work centre falls back from the process to the routing, then to
                             ' the parent job. UseParentWorkCentre is NO only when the routing's
                             ' work centre is used.
                             If .WorkCentreID <= 0 Then
                                 .WorkCentreID = typRouting.WorkCentreID
-                                .UseParentWorkCentre = YesNoType.YNT_NO
+                                .UseParentWorkCentre = YesNoType.No
                             End If
                             If .WorkCentreID <= 0 Then
                                 .WorkCentreID = typJob.WorkCentreID
-                                .UseParentWorkCentre = YesNoType.YNT_YES
+                                .UseParentWorkCentre = YesNoType.Yes
                             End If
                             .ScheduledStartDate = _dStartDate0
                             .ScheduledFinishDate = _dEndDate0
@@ -478,10 +478,10 @@ Partial Public Class clsMFGJob
             typNewProcess.ID = typNewProcess._OtherBOMNodeID
             typNewProcess.OtherBOMID = 0
             typNewProcess.IsAddedProduct = 0
-            typNewProcess.DebitAssemblyOnly = YesNoType.YNT_NO
+            typNewProcess.DebitAssemblyOnly = YesNoType.No
             typNewProcess._ParentDebitAssemblyOnly = False
             typNewProcess._ParentMultiplier = 0
-            typNewProcess._IsAddedBOM = YesNoType.YNT_NO
+            typNewProcess._IsAddedBOM = YesNoType.No
             typNewProcess.Level = 0
             typNewProcess.OtherBOMName = ""
             typNewProcess.WorkCentreID = 0
@@ -501,7 +501,7 @@ Partial Public Class clsMFGJob
                 ' rows are read only so that their other-BOM node IDs keep the scan going.
                 If typProcess.ParentID = typNewProcess.ID Then
                     typProcess.Level -= 1
-                    typProcess._IsAddedBOM = YesNoType.YNT_NO
+                    typProcess._IsAddedBOM = YesNoType.No
                     typProcess._ParentMultiplier = 0
                     typProcess._ParentDebitAssemblyOnly = False
                     typProcess.IsAddedProduct = 0

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports CentralHandlerLibrary.Handler
 Imports DBConnector
 Imports DBConnector.DBGeneralFunctions
-Imports DBConnector.iDatabaseInterface
+Imports iDatabaseInterface = DBConnector.iDatabaseInterface
 Imports ManageParameters
 Imports CommonLibrary
 Imports CommonLibrary.clsGeneralFunctions
@@ -23,7 +23,7 @@ Partial Public Class clsMFGJob
             Dim lJobOperationTypeID As Long = 0
             Dim lWorkCentreID As Long = 0
             Dim dShiftHours As Decimal
-            lJobOperationTypeID = clsParamVar.GetID(_typConnection, "ROUTING_OPERATION_TYPE", 3, ManageParameters.ReturnTypes.rtID, False)
+            lJobOperationTypeID = clsParamVar.GetID(_typConnection, "ROUTING_OPERATION_TYPE", 3, ManageParameters.ReturnTypes.NumField1, False)
             If lWorkCentreID <= 0 Then
                 ' Takes the first active work centre by code. CODE > ' ' excludes blank codes.
                 ' With none, the work centre stays 0.
@@ -60,18 +60,18 @@ Partial Public Class clsMFGJob
             Dim typRoutingDetail As New cls_MFG_RoutingDetail
             Dim typRoutingOperation As New cls_MFG_RoutingOperation
             typRoutingDetail.BOMID = lBOMID
-            typRoutingDetail.DefaultEntry = YesNoType.TrueValue
+            typRoutingDetail.DefaultEntry = YesNoType.Yes
             typRoutingDetail.IssueNo = 0
             typRoutingDetail.WarehouseID = lWarehouseID
             typRoutingDetail.FGWarehouseID = typRoutingDetail.WarehouseID
             typRoutingDetail.BatchSize = 1
             typRoutingDetail.BudgetHours = 0
             typRoutingDetail.BudgetAmount = 0
-            typRoutingDetail.DebitMaterial = YesNoType.TrueValue
-            typRoutingDetail.CreditFinishedGoods = YesNoType.TrueValue
+            typRoutingDetail.DebitMaterial = YesNoType.Yes
+            typRoutingDetail.CreditFinishedGoods = YesNoType.Yes
             typRoutingDetail.Notes = " "
             typRoutingDetail.LastUpdated = DateTime.Now
-            typRoutingDetail.Active = YesNoType.TrueValue
+            typRoutingDetail.Active = YesNoType.Yes
             typRoutingDetail.WorkCentreID = lWorkCentreID
             typRoutingOperation.RoutingDetailID = lRoutingDetailID
             typRoutingOperation.OperationNo = 1
@@ -170,13 +170,13 @@ Err_Handler:
             If dteDate.Year = 1 Then Return True
 
             If lWorkCentreID = 0 Then
-                _typShiftDays.MondayFlag = YesNoType.TrueValue
-                _typShiftDays.TuesdayFlag = YesNoType.TrueValue
-                _typShiftDays.WednesdayFlag = YesNoType.TrueValue
-                _typShiftDays.ThursdayFlag = YesNoType.TrueValue
-                _typShiftDays.FridayFlag = YesNoType.TrueValue
-                _typShiftDays.SaturdayFlag = YesNoType.FalseValue
-                _typShiftDays.SundayFlag = YesNoType.FalseValue
+                _typShiftDays.MondayFlag = YesNoType.Yes
+                _typShiftDays.TuesdayFlag = YesNoType.Yes
+                _typShiftDays.WednesdayFlag = YesNoType.Yes
+                _typShiftDays.ThursdayFlag = YesNoType.Yes
+                _typShiftDays.FridayFlag = YesNoType.Yes
+                _typShiftDays.SaturdayFlag = YesNoType.No
+                _typShiftDays.SundayFlag = YesNoType.No
             End If
             ' Shift flags and closed dates are cached per work centre and warehouse pair and
             ' reloaded only when either ID differs from the previous call.
@@ -185,13 +185,13 @@ Err_Handler:
 
                 ' Defaults to a Mon–Fri week first, so an empty result or a failed query leaves
                 ' that week in place.
-                _typShiftDays.MondayFlag = YesNoType.TrueValue
-                _typShiftDays.TuesdayFlag = YesNoType.TrueValue
-                _typShiftDays.WednesdayFlag = YesNoType.TrueValue
-                _typShiftDays.ThursdayFlag = YesNoType.TrueValue
-                _typShiftDays.FridayFlag = YesNoType.TrueValue
-                _typShiftDays.SaturdayFlag = YesNoType.FalseValue
-                _typShiftDays.SundayFlag = YesNoType.FalseValue
+                _typShiftDays.MondayFlag = YesNoType.Yes
+                _typShiftDays.TuesdayFlag = YesNoType.Yes
+                _typShiftDays.WednesdayFlag = YesNoType.Yes
+                _typShiftDays.ThursdayFlag = YesNoType.Yes
+                _typShiftDays.FridayFlag = YesNoType.Yes
+                _typShiftDays.SaturdayFlag = YesNoType.No
+                _typShiftDays.SundayFlag = YesNoType.No
 
                 ' MAX across all shifts means a weekday counts as working if any shift of the work
                 ' centre covers it.
@@ -277,37 +277,37 @@ Err_Handler:
 
             Select Case dteDate.DayOfWeek
                 Case DayOfWeek.Monday
-                    If _typShiftDays.MondayFlag = YesNoType.FalseValue Then Return False
+                    If _typShiftDays.MondayFlag = YesNoType.No Then Return False
                     If bShiftExists Then
                         fncGetShiftHours(lWorkCentreID, "MON")
                     End If
                 Case DayOfWeek.Tuesday
-                    If _typShiftDays.TuesdayFlag = YesNoType.FalseValue Then Return False
+                    If _typShiftDays.TuesdayFlag = YesNoType.No Then Return False
                     If bShiftExists Then
                         fncGetShiftHours(lWorkCentreID, "TUE")
                     End If
                 Case DayOfWeek.Wednesday
-                    If _typShiftDays.WednesdayFlag = YesNoType.FalseValue Then Return False
+                    If _typShiftDays.WednesdayFlag = YesNoType.No Then Return False
                     If bShiftExists Then
                         fncGetShiftHours(lWorkCentreID, "WED")
                     End If
                 Case DayOfWeek.Thursday
-                    If _typShiftDays.ThursdayFlag = YesNoType.FalseValue Then Return False
+                    If _typShiftDays.ThursdayFlag = YesNoType.No Then Return False
                     If bShiftExists Then
                         fncGetShiftHours(lWorkCentreID, "THU")
                     End If
                 Case DayOfWeek.Friday
-                    If _typShiftDays.FridayFlag = YesNoType.FalseValue Then Return False
+                    If _typShiftDays.FridayFlag = YesNoType.No Then Return False
                     If bShiftExists Then
                         fncGetShiftHours(lWorkCentreID, "FRI")
                     End If
                 Case DayOfWeek.Saturday
-                    If _typShiftDays.SaturdayFlag = YesNoType.FalseValue Then Return False
+                    If _typShiftDays.SaturdayFlag = YesNoType.No Then Return False
                     If bShiftExists Then
                         fncGetShiftHours(lWorkCentreID, "SAT")
                     End If
                 Case DayOfWeek.Sunday
-                    If _typShiftDays.SundayFlag = YesNoType.FalseValue Then Return False
+                    If _typShiftDays.SundayFlag = YesNoType.No Then Return False
                     If bShiftExists Then
                         fncGetShiftHours(lWorkCentreID, "SUN")
                     End If
@@ -493,7 +493,7 @@ Err_Handler:
                 bSuccess = typConnection.dbcConnector.BeginTransaction
             End If
             Dim dsInfo As DataSet
-            Dim lChassisStatus As Long = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", 5, ManageParameters.ReturnTypes.rtID, False)
+            Dim lChassisStatus As Long = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", 5, ManageParameters.ReturnTypes.NumField1, False)
             If lJobID > 0 And
                lPreviousChassisID > 0 And
                  lPreviousChassisID <> lNewChassisID Then

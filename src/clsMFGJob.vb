@@ -176,9 +176,9 @@ Partial Public Class clsMFGJob
         Dim bDoTransaction As Boolean
 
         Try
-            Dim lClosedStatusID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.CLOSED, ManageParameters.ReturnTypes.[Long], False)
-            Dim lStartedStatusID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.STARTED, ManageParameters.ReturnTypes.[Long], False)
-            Dim lPartsAllocatedStatusID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.PART_ALLOCATED, ManageParameters.ReturnTypes.[Long], False)
+            Dim lClosedStatusID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.CLOSED, ManageParameters.ReturnTypes.NumField1, False)
+            Dim lStartedStatusID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.STARTED, ManageParameters.ReturnTypes.NumField1, False)
+            Dim lPartsAllocatedStatusID As Long = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.PART_ALLOCATED, ManageParameters.ReturnTypes.NumField1, False)
 
             Dim sSQL As String = ""
             _lParentJobID0 = typMFG_Job.ID

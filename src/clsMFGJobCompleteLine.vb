@@ -40,7 +40,7 @@ Public Class clsMFGJobCompleteLine
         Try
             ' A True result (no rows) matches no case here and leaves the defaults in place.
             Select Case _dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Can_Error
+                Case TrueFalseErrorType.Error
                     _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Case TrueFalseErrorType.False
@@ -280,7 +280,7 @@ Public Class clsMFGJobCompleteLine
             sSQL = GetSQL_MFG_JobCompleteLine("WHERE MFG_JobCompleteLine.JobID = " & lJobID)
             dtsDataset = _dbcConnector.GetDataSet(sSQL)
 
-            If _dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Can_Error Then
+            If _dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error Then
                 _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsDataset, "")
@@ -304,7 +304,7 @@ Public Class clsMFGJobCompleteLine
         Try
             dtsDataset = GetMFG_JobCompleteLines(typMFGJob.ID)
 
-            If _dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Can_Error Then
+            If _dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error Then
                 ' This gives a zero-length array rather than Nothing, so callers can loop over
                 ' CompletionLines without a null check.
                 ReDim typMFGJob.CompletionLines(-1)

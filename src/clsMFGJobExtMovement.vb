@@ -212,7 +212,7 @@ Public Class clsMFGJobExtMovement
                                             " ORDER BY CAST(MFG_JobOperation.OperationNo AS Decimal(18,6)) ")
             dtsDataset = _dbcConnector.GetDataSet(sSQL)
 
-            If _dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Can_Error Then
+            If _dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error Then
                 _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return Nothing
             Else
@@ -241,7 +241,7 @@ Public Class clsMFGJobExtMovement
             ' handler below reports it, and ExternalMovementLines keeps its earlier value.
             Dim dtsDataset As DataSet = dtvView.Table.DataSet
 
-            If _dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Can_Error Then
+            If _dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error Then
                 ' This gives a zero-length array rather than Nothing. An empty result also ends
                 ' with zero length, since Count - 1 is -1.
                 ReDim typMFGJob.ExternalMovementLines(-1)

@@ -372,7 +372,7 @@ Public Class clsMFGJobPartsUsed
             Dim bDoWIP As Boolean = False
             ' The WIP mirror can be skipped only when the default value for
             ' SKIP_WIP_BIN_TRANSACTION equals the Yes value.
-            If Val(defVar.GetValue("SKIP_WIP_BIN_TRANSACTION", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.DefaultValue) Then bDoWIP = True
+            If Val(defVar.GetValue("SKIP_WIP_BIN_TRANSACTION", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then bDoWIP = True
             typMfgJob._bSkipWIPBin = False
             If bDoWIP Then
                 If bIsComplete Then

@@ -605,8 +605,8 @@ Public Class clsMFGJobProcess
 			Optional ByVal bDoNotUpdateCommitments As Boolean = False) As Boolean
 		Dim bIsOk As Boolean
 		Dim strSQL As String = ""
-		Dim lOnJobStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", MFG_JOB_STATUS.On_Job, _
-															ReturnTypes.EnumType, False)
+		Dim lOnJobStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.On_Job, _
+															ReturnTypes.NumField1, False)
 		Dim bOnJobStatus As Boolean = False
 		Dim dQty As Decimal = 0
 		Dim lWarehouseID As Long = 0
@@ -782,14 +782,14 @@ Public Class clsMFGJobProcess
 			Dim dteProdExpectedStockDate As Date
 			Dim typProdWarehouseBin As New cls_WMS_ProdWHBinRange
 
-			Dim lCancelledStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", MFG_JOB_STATUS.Cancelled, _
-																ReturnTypes.EnumType, False)
+			Dim lCancelledStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Cancelled, _
+																ReturnTypes.NumField1, False)
 			Dim lIssuedStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", _
-																MFG_JOB_STATUS.Issued, _
-																ReturnTypes.EnumType, False)
+																ICS_Enums.MFG_JOB_STATUS.Issued, _
+																ReturnTypes.NumField1, False)
 			Dim lOnJobStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", _
-																MFG_JOB_STATUS.On_Job, _
-																ReturnTypes.EnumType, False)
+																ICS_Enums.MFG_JOB_STATUS.On_Job, _
+																ReturnTypes.NumField1, False)
 
 			If lJobID = 0 And lProductID = 0 And lWarehouseID = 0 And lWorkCentreID = 0 Then
 				Return False
@@ -830,7 +830,7 @@ Public Class clsMFGJobProcess
 			If lJobID = 0 Then
 				' A run over all jobs covers only jobs starting within 40 days and jobs with no
 				' scheduled start.
-				strSQL = strSQL & " AND (JOB.ScheduledStartDate < '" & Format(Today.AddDays(40), "yyyy/MM/dd") & "'"
+				strSQL = strSQL & " AND (JOB.ScheduledStartDate < '" & Strings.Format(Today.AddDays(40), "yyyy/MM/dd") & "'"
 				strSQL = strSQL & " OR JOB.ScheduledStartDate IS NULL )"
 			End If
 			If lProdReportGroupID > 0 Then
@@ -907,19 +907,19 @@ Public Class clsMFGJobProcess
 								If lBinReplenMethodID > 0 Then
 									' A ShowOnList value of 1 on the replenishment method stores
 									' ReplenIsManual as 1 on the line.
-									If CDbl(clsParamVar.GetValue(_typConnectionVars, "REPLENISHMENT_METHOD", ReturnTypes.ID_Field, _
-											lBinReplenMethodID, ReturnTypes.ShowOnList, False, False)) = 1 Then
+									If CDbl(clsParamVar.GetValue(_typConnectionVars, "REPLENISHMENT_METHOD", ReturnTypes.ID, _
+											lBinReplenMethodID, ReturnTypes.FlagField1, False, False)) = 1 Then
 										dReplenAdjustmentQty = 1
 									End If
 									bIsFixedInterval = False
 									dReplenLeadTime = CDec(clsParamVar.GetValue(_typConnectionVars, "REPLENISHMENT_METHOD", _
-											ReturnTypes.ID_Field, _
-											lBinReplenMethodID, ReturnTypes.Data1, False, False))
+											ReturnTypes.ID, _
+											lBinReplenMethodID, ReturnTypes.NumField2, False, False))
 									' A lead time of zero or less counts as 1.
 									If dReplenLeadTime <= 0 Then dReplenLeadTime = 1
 									Dim lRepLineID As Long = clsParamVar.GetEnum(_typConnectionVars, "REPLENISHMENT_METHOD", _
-											lBinReplenMethodID, ReturnTypes.EnumType, False)
-									Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", lRepLineID, ReturnTypes.EnumType, False)
+											lBinReplenMethodID, ReturnTypes.NumField1, False)
+									Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", lRepLineID, ReturnTypes.NumField1, False)
 										Case REPLENISHMENT_INTERVAL.Daily
 											bIsFixedInterval = True
 											' Daily is the only interval counted in operating
@@ -1102,8 +1102,8 @@ Public Class clsMFGJobProcess
 				sSQL = sSQL & " WHERE  (WorkCentreID = " & lWorkCentreID
 				sSQL = sSQL & " OR WarehouseID = " & lWarehouseID
 				sSQL = sSQL & " OR (WarehouseID = 0 AND WorkCentreID = 0 ))"
-				sSQL = sSQL & " AND dateDayUnavail > '" & Format(Today.AddDays(-120), "yyyy/MM/dd") & "'"
-				sSQL = sSQL & " AND dateDayUnavail < '" & Format(Today.AddDays(120), "yyyy/MM/dd") & "'"
+				sSQL = sSQL & " AND dateDayUnavail > '" & Strings.Format(Today.AddDays(-120), "yyyy/MM/dd") & "'"
+				sSQL = sSQL & " AND dateDayUnavail < '" & Strings.Format(Today.AddDays(120), "yyyy/MM/dd") & "'"
 				sSQL = sSQL & " AND TypeId = " & 1
 				sSQL = sSQL & " Order By dateDayUnavail"
 				dsUnavailDates = _dbcConnector.GetDataSet(sSQL)
@@ -1111,7 +1111,7 @@ Public Class clsMFGJobProcess
 					For iRow = 0 To dsUnavailDates.Tables(0).Rows.Count - 1
 						' Format then CDate drops the time, so keys compare on date alone. A date
 						' listed under several scopes is added once.
-						dtUnavail = CDate(Format(dsUnavailDates.Tables(0).Rows(iRow).Item(0), "yyyy/MM/dd"))
+						dtUnavail = CDate(Strings.Format(dsUnavailDates.Tables(0).Rows(iRow).Item(0), "yyyy/MM/dd"))
 						If Not _tblUnavailDates.ContainsKey(dtUnavail) Then _tblUnavailDates.Add(dtUnavail, iRow)
 					Next
 				End If
@@ -1134,7 +1134,7 @@ Public Class clsMFGJobProcess
 					If _typShiftDays.SundayFlag = No Then Return False
 			End Select
 			' The lookup date is normalised the same way as the cached keys.
-			dtUnavail = CDate(Format(dDate, "yyyy/MM/dd"))
+			dtUnavail = CDate(Strings.Format(dDate, "yyyy/MM/dd"))
 			If _tblUnavailDates.ContainsKey(dtUnavail) Then Return False
 			Return True
 		Catch ex As Exception

@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 
 ''' <summary>
 ''' Shared helpers for MFG_JobProductColour rows, each tying a job to a colour object, material and
@@ -18,7 +18,7 @@ Public Class clsMFGJobProductColour
         Try
             ' Only SUCCESS fills the object. The empty, non-error case leaves the defaults.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.SUCCESS
+                Case TrueFalseErrorType.False
                     dtrRow = dtsDataset.Tables(0).Rows(iRow)
 
                     typMFG_JobProductColour.ID = dtrRow.Item("ID")
@@ -38,7 +38,7 @@ Public Class clsMFGJobProductColour
 
 
                     dtrRow = Nothing
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, vbCritical)
             End Select
@@ -226,7 +226,7 @@ Public Class clsMFGJobProductColour
 
             ' Only the error state aborts. An empty result gives an empty list, which is still
             ' stored on the object below.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.Error_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsJobs) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                      typConnection.dbcConnector.GetErrorException(), vbCritical)
                 Return lstSubstitutions

@@ -1,5 +1,5 @@
 Imports CentralHandlerLibrary.Handler
-Imports DBConnector.iDatabaseInterface
+Imports DBConnector
 Imports CommonLibrary.clsCommonFunctions
 Imports CommonLibrary.variableCreation
 Imports ManageParameters
@@ -237,15 +237,15 @@ Public Class clsMFGJobVariance
             GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", [NewProduct].[SOH_UOMID] AS NewUOMID "
             GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", [NewProduct].[MakeItem] AS NewMakeItem "
             GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", [NewProduct].[NonInventoryItem] AS [NewNonInventoryItem]"
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "P_Reason", "P_Reason_ML", "ReasonCode")
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "Product", "Product_ML", "ProductCode")
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "LongDescription", "Product", "Product_ML", "ProductDesc")
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "P_UOM", "P_UOM_ML", "UOMCode")
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "Description", "P_UOM", "P_UOM_ML", "UOMDesc")
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "NewProduct", "NewProduct_ML", "NewProductCode")
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "LongDescription", "NewProduct", "NewProduct_ML", "NewProductDesc")
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "P_NewUOM", "P_NewUOM_ML", "NewUOMCode")
-            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & GetSQL_MLField(_typConnectionVars.chlHandler, "Description", "P_NewUOM", "P_NewUOM_ML", "NewUOMDesc")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "P_Reason", "P_Reason_ML", "ReasonCode")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "Product", "Product_ML", "ProductCode")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "LongDescription", "Product", "Product_ML", "ProductDesc")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "P_UOM", "P_UOM_ML", "UOMCode")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "Description", "P_UOM", "P_UOM_ML", "UOMDesc")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "NewProduct", "NewProduct_ML", "NewProductCode")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "LongDescription", "NewProduct", "NewProduct_ML", "NewProductDesc")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "Code", "P_NewUOM", "P_NewUOM_ML", "NewUOMCode")
+            GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", " & clsCommonFunctions.GetSQL_MLField(_typConnectionVars.chlHandler, "Description", "P_NewUOM", "P_NewUOM_ML", "NewUOMDesc")
             GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", UPPER([User].[UserName]) AS [UserName] "
             GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & ", [Employee].[EmployeeNo] "
             GetSQL_MFG_JobVariance = GetSQL_MFG_JobVariance & " FROM [MFG_JobVariance] "

@@ -18,7 +18,7 @@ Public Class clsMFGProductionLineCalendar
             Dim erErrorType As DBConnector.TrueFalseErrorType
             erErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case erErrorType
-                Case TrueFalseErrorType.ErrorDB
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     For Each rowMFG_ProductionLineCalendar As DataRow In dtsDataset.Tables(0).Rows
@@ -59,7 +59,7 @@ Public Class clsMFGProductionLineCalendar
             Dim erErrorType As DBConnector.TrueFalseErrorType
             erErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case erErrorType
-                Case TrueFalseErrorType.ErrorDB
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     Dim rowMFG_ProductionLineCalendar As DataRow = dtsDataset.Tables(0).Rows(iRow)
@@ -286,7 +286,7 @@ Public Class clsMFGProductionLineCalendar
             Dim erErrorType As DBConnector.TrueFalseErrorType
             erErrorType = typConnection.dbcConnector.DatasetIsEmpty(dstDataSet)
             Select Case erErrorType
-                Case TrueFalseErrorType.ErrorDB
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return Nothing
                 Case TrueFalseErrorType.True
@@ -412,7 +412,7 @@ Public Class clsMFGProductionLineCalendar
             sSQL = GetSQL_MFG_ProductionLineCalendar(typConnection, " WHERE [PeriodCode] = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND [ID] <> " & lExceptID)
             Dim dstDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.ErrorDB
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A database error is reported and then treated as "code not found", so the
                     ' caller cannot tell it apart from a free code.

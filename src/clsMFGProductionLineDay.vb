@@ -12,14 +12,14 @@ Public Class clsMFGProductionLineDay
 		Try 
  			
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.ErrorOccurred
+				Case TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler( _
                         System.Reflection.MethodBase.GetCurrentMethod.Name, _
                         typConnection.dbcConnector.GetErrorException(), _
                         vbCritical)
-				Case TrueFalseErrorType.TRUE
+				Case TrueFalseErrorType.True
 					'no records found, exits here
-				Case TrueFalseErrorType.FALSE
+				Case TrueFalseErrorType.False
 					Dim typDataRow As DataRow
                     typDataRow = dtsDataset.Tables(0).Rows(iRow)
 		
@@ -503,7 +503,7 @@ Public Class clsMFGProductionLineDay
             Dim dstDataSet As DataSet = typConnection.dbcConnector.GetDataSet(strQuery)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataSet)
-                Case TrueFalseErrorType.ErrorOccurred
+                Case TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler( _
                         System.Reflection.MethodBase.GetCurrentMethod.Name, _
                         typConnection.dbcConnector.GetErrorException(), _
@@ -511,9 +511,9 @@ Public Class clsMFGProductionLineDay
                     ' An error counts as having quantity, so callers do not block a date because
                     ' the check failed.
                     DoesDayHaveQuantity = True
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     DoesDayHaveQuantity = True
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                     DoesDayHaveQuantity = False
             End Select
         Catch excError As Exception

@@ -1156,7 +1156,7 @@ Public Class clsMFG_CostUpdate
             ' if default is not set then use theoretical method
             If eCostMethod = 0 Then eCostMethod = eMFGCostUpdateGroup.Theoretical
             ' determine if we need to drill down formulas
-            bDrillDown = (Val(clsMFGCostDV.GetValue("DRILL_DOWN", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsParamVar.GetID(typConnection, "YESNO", mdlParameter.paramYESNO.Yes, CType(4, ManageParameters.ReturnTypes), False))
+            bDrillDown = (Val(clsMFGCostDV.GetValue("DRILL_DOWN", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsParamVar.GetID(typConnection, "YESNO", DBConnector.YesNoType.Yes, CType(4, ManageParameters.ReturnTypes), False))
 
             iNumDigits = CInt(Val(clsProductCostDV.GetValue("COST_PRECISION_RESULT", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
             ' if not set then set to 3 digits

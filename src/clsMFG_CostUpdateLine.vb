@@ -32,7 +32,7 @@ Public Class clsMFG_CostUpdateLine
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.NoError
+                Case TrueFalseErrorType.False
                     rsData = dtsDataset.Tables(0).Rows(CInt(lRow))
                     'MFG_CostUpdateLine variables
 
@@ -49,7 +49,7 @@ Public Class clsMFG_CostUpdateLine
                     typMFG_CostUpdateLine.RecommTotalCost = CDbl(rsData("RecommTotalCost"))
 
                     rsData = Nothing
-                Case TrueFalseErrorType.ErrorStatus
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -294,7 +294,7 @@ Public Class clsMFG_CostUpdateLine
                 ' update goes to the customer's product cost. Otherwise the general product cost
                 ' is written, effective from the header's CostDate.
                 If typCostUpdateLine.UpdateFlag = 1 And bIsCommit = True Then
-                    If typCostUpdate.CustomerCostFlag = YesNoType.YesStatus Then
+                    If typCostUpdate.CustomerCostFlag = YesNoType.Yes Then
                         SaveMFGCostUpdateLines = UpdateCustomerCost(typCostUpdate, iCounter, typConnection)
                     Else
                         Dim typProductCost As New Pricing.cls_ProductCost

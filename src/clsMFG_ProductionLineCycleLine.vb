@@ -11,7 +11,7 @@ Public Class clsMFG_ProductionLineCycleLine
 			' Either way the caller gets an empty list, so an empty result does not prove the
 			' table has no matching rows.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.Unknown
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 				Case DBConnector.TrueFalseErrorType.True
 					'Nothing

@@ -20,11 +20,11 @@ Public Class clsMFG_ProductionLineCycleVariant
             ' Only ReturnsFalse (the dataset has rows) is converted. Any other result adds
             ' nothing, so an empty query gives an empty list.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TypeOfReturnValueNotDefined
+                Case DBConnector.TrueFalseErrorType.Error
                     'Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                                                             typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.ReturnsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     'Start processing
                     '----------------------
                     'Convert the items in the Dataset to the items in the Collection

@@ -13,8 +13,8 @@ Public Class clsMFG_ProductionLineGroup
             ' Err means the query failed. Fals means rows exist. An empty dataset falls through
             ' and returns an empty list with no error reported.
             Dim tfeError As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If tfeError <> TrueFalseErrorType.Err Then
-                If tfeError = TrueFalseErrorType.Fals Then
+            If tfeError <> TrueFalseErrorType.Error Then
+                If tfeError = TrueFalseErrorType.False Then
                     Dim drwDataRow As DataRow
                     For Each drwDataRow In dtsDataset.Tables(0).Rows
                         With drwDataRow
@@ -261,26 +261,26 @@ Public Class clsMFG_ProductionLineGroup
             sSQL += " FROM [Param] "
             Dim dtsProgram As DataSet
             Select Case eSearch
-                Case eSearchField.eFieldID
+                Case eSearchField.ID
                     ' An ID search ignores sCode. A code search goes through Str2SQL for quoting.
                     sSQL += " WHERE [Param].[ID] = " & lID
                 Case Else
                     sSQL += " WHERE "
                     Select Case eSearch
-                        Case eSearchField.eFieldCode
+                        Case eSearchField.Code
                             sSQL += " [Code] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                     End Select
             End Select
             ' This query runs on chlHandler.DatabaseObject, not on a clsConnectionVars connection.
             dtsProgram = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsProgram)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ' No rows is a normal miss. It returns False without reporting an error.
-                Case TrueFalseErrorType.EmptyDataset
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.Fals
+                Case TrueFalseErrorType.False
                     ' A code that matches several Param rows counts as not found. In that case the
                     ' ByRef values are left unchanged.
                     If dtsProgram.Tables(0).Rows.Count > 1 Then Return False

@@ -40,7 +40,7 @@ Public Class clsMFG_ProductionSchedule
             iReturn = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
             Select Case iReturn
-                Case TrueFalseErrorType.ErrorDb
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
 
@@ -342,7 +342,7 @@ Public Class clsMFG_ProductionSchedule
             Dim dsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case TrueFalseErrorType.ErrorDb
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ' DatasetIsEmpty returning False means rows were found.
@@ -1043,7 +1043,7 @@ Public Class clsMFG_ProductionSchedule
             dtsYearSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsYearSet)
-                Case TrueFalseErrorType.ErrorDb
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.True
@@ -1145,7 +1145,7 @@ Public Class clsMFG_ProductionSchedule
             dtsSchedule = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSchedule)
-                Case TrueFalseErrorType.ErrorDb
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return True
                 Case TrueFalseErrorType.False

@@ -16,7 +16,7 @@ Public Class clsMail
                 Exit Sub
             End If
             Dim prmSMTP As cls_Param
-            prmSMTP = clsParamVar.GetClass(typConnection, "EMAIL_SETUP", ReturnTypes.DropDownID, 1)
+            prmSMTP = clsParamVar.GetClass(typConnection, "EMAIL_SETUP", ReturnTypes.ID, 1)
             If prmSMTP IsNot Nothing Then
                 If prmSMTP.TextField1 <> "" Then
                     MyBase.SMTPServer = prmSMTP.TextField1

@@ -65,7 +65,7 @@ Public Class clsMailMerge_SQLStatement : Implements IDisposable
 
             End Select
 
-            If typConnection.dbcConnector.DatasetIsEmpty(prmDataset) = DBConnector.TrueFalseErrorType.eFalse Then
+            If typConnection.dbcConnector.DatasetIsEmpty(prmDataset) = DBConnector.TrueFalseErrorType.False Then
                 With prmDataset.Tables(0)
                     Dim i As Integer
                     For i = 0 To .Rows.Count - 1
@@ -105,10 +105,10 @@ Public Class clsMailMerge_SQLStatement : Implements IDisposable
             ' If there are no grid info lines, the statement is left unchanged.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsGridInfoLine)
 
-                Case DBConnector.TrueFalseErrorType.eError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.eFalse 'Has data
+                Case DBConnector.TrueFalseErrorType.False 'Has data
                     Dim i As Integer
                     With dsGridInfoLine.Tables(0)
                         For i = 0 To .Rows.Count - 1
@@ -147,7 +147,7 @@ Public Class clsMailMerge_SQLStatement : Implements IDisposable
             Dim hsCompanyInfo As New Hashtable
             Dim prmDataset As DataSet = typConnection.prmParameters.GetParamDataset("DOCUMENT_COMPANY_INFO_FIELD_MATCH", True, False)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(prmDataset) = DBConnector.TrueFalseErrorType.eFalse Then
+            If typConnection.dbcConnector.DatasetIsEmpty(prmDataset) = DBConnector.TrueFalseErrorType.False Then
                 With prmDataset.Tables(0)
                     Dim i As Integer
                     For i = 0 To .Rows.Count - 1
@@ -192,7 +192,7 @@ Public Class clsMailMerge_SQLStatement : Implements IDisposable
 
             stbSQLStatement.Replace("%DebtorID%", lDebtorID)
             ' Val turns a non-numeric parameter value into 0 instead of throwing.
-            stbSQLStatement.Replace("%FaxTypeID%", Val(clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE")))
+            stbSQLStatement.Replace("%FaxTypeID%", Val(clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE", ReturnTypes.FlagField1, TelephoneType.Fax)))
             stbSQLStatement.Replace("%Get_Default_Fax_Nbr%", clsTelephone.GetDefaultPhoneNoOrFaxNo(ReferenceType.DEBTOR, lDebtorID, TelephoneType.Fax, typConnection))
             stbSQLStatement.Replace("%Get_Default_Telephone_Nbr%", clsTelephone.GetDefaultPhoneNoOrFaxNo(ReferenceType.DEBTOR, lDebtorID, TelephoneType.Telephone, typConnection))
             stbSQLStatement.Replace("%LangID%", typConnection.chlHandler.Language.CurrentLanguageID)
@@ -240,7 +240,7 @@ ReturnOK:
             If lConsignmentID < 1 Then Exit Function
 
             stbSQLStatement.Replace("%ConsignmentID%", lConsignmentID)
-            stbSQLStatement.Replace("%FaxTypeID%", Val(clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE")))
+            stbSQLStatement.Replace("%FaxTypeID%", Val(clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE", ReturnTypes.FlagField1, TelephoneType.Fax)))
             stbSQLStatement.Replace("%LangID%", typConnection.chlHandler.Language.CurrentLanguageID)
 
             If typConnection.chlHandler.SecurityObject IsNot Nothing Then

@@ -113,9 +113,9 @@ Public Class clsManifestActivity
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typTMS_ManifestActivity.ID = CLng(.Item("ID"))
                         typTMS_ManifestActivity.TypeID = CLng(.Item("TypeID"))

@@ -11,7 +11,7 @@ Public Class clsManifestLine
         ' Check for Errors
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -665,7 +665,7 @@ Public Class clsManifestLine
             sSQL = "SELECT TOP 1 ID, ManifestID FROM TMS_ManifestLine WHERE ConsignmentID = " & lConsignmentID
             dstManListID = typConnection.dbcConnector.GetDataSet(sSQL)
             elsResult = typConnection.dbcConnector.DatasetIsEmpty(dstManListID)
-            If elsResult = DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If elsResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 ' A query error counts as manifested, with lManifestID left at 0.
                 bRtn = True
@@ -711,7 +711,7 @@ Public Class clsManifestLine
 
             dstReturn = typConnection.dbcConnector.GetDataSet(sSQL)
             elsResult = typConnection.dbcConnector.DatasetIsEmpty(dstReturn)
-            If elsResult = DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If elsResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 bRtn = True
             ElseIf elsResult = DBConnector.TrueFalseErrorType.False Then
@@ -767,7 +767,7 @@ Public Class clsManifestLine
             sSQL += " ORDER BY OrderPosition, ID "
             dstOrders = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dstOrders) = DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dstOrders) = DBConnector.TrueFalseErrorType.Error Then
                 Return True
             ElseIf typConnection.dbcConnector.DatasetIsEmpty(dstOrders) = DBConnector.TrueFalseErrorType.True Then
                 Return True
@@ -828,7 +828,7 @@ Public Class clsManifestLine
 
             dstManifest = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim elsResult As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dstManifest)
-            If elsResult = DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If elsResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 DoesManifestLineTypeExist = False
             ElseIf elsResult = DBConnector.TrueFalseErrorType.False Then

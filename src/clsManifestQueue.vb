@@ -28,9 +28,9 @@ Public Class clsManifestQueue
             ' DatasetIsEmpty answers "is it empty", so NoErrorFalse means a row exists. A query
             ' error or an exception also returns True.
             Select Case eResult
-                Case DBConnector.TrueFalseErrorType.NoErrorFalse
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.NoErrorTrue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)

@@ -31,7 +31,7 @@ Friend Class clsManualInvoicePrint
 
             ' The setting is compared with the numeric Yes value. When it matches, the user
             ' must confirm a printer. Cancelling leaves the invoice unprinted and unflagged.
-            If manInvDefaultValueVar.GetValue_DefaultValue("INVOICE_FORCE_PRINT") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.Numeric) Then
+            If manInvDefaultValueVar.GetValue_DefaultValue("INVOICE_FORCE_PRINT") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID) Then
                 'ShowPrintDialog copied/amended from Print_preview.preview
                 If ppvPreview.ShowPrintDialog(pstSettings) = Windows.Forms.DialogResult.OK Then
                     ' The number of copies comes from the copy-type rows, not from the dialog.
@@ -333,7 +333,7 @@ Friend Class clsManualInvoicePrint
 
             ' Reads from the MANUAL_INVOICE defaults, unlike the INVOICE defaults read in
             ' PrintInvoice.
-            If manInvDefaultValueVar.GetValue_DefaultValue("MULTIPLE_MAN_INVOICE") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.Numeric) Then
+            If manInvDefaultValueVar.GetValue_DefaultValue("MULTIPLE_MAN_INVOICE") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID) Then
                 _dtsCopies = typConnection.prmParameters.GetParamDataset("MAN_INVOICE_COPIES", True, True)
                 If typConnection.dbcConnector.DatasetIsEmpty(_dtsCopies) = -1 Then
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)

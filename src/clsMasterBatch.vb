@@ -33,7 +33,7 @@ Public Class clsMasterBatch
         Dim typFML_MasterBatch As New cls_FML_MasterBatch
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
 
@@ -388,7 +388,7 @@ Public Class clsMasterBatch
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBatchNum)
                     Case TrueFalseErrorType.False
                         typFML_MasterBatch.BatchNumber = dstBatchNum.Tables(0).Rows(0)("BatchNumber").ToString
-                    Case TrueFalseErrorType.Other
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         bPassedEdits = False
                 End Select
@@ -484,7 +484,7 @@ Public Class clsMasterBatch
                                 Return False
                             End If
                         Next iCount
-                    Case TrueFalseErrorType.Other
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
             End If
@@ -616,7 +616,7 @@ Public Class clsMasterBatch
                                     'StockIssued
                                 Case TrueFalseErrorType.False
                                     bCanDelete = True
-                                Case TrueFalseErrorType.Other
+                                Case TrueFalseErrorType.Error
                                     Return False
                             End Select
                         End If
@@ -799,7 +799,7 @@ Public Class clsMasterBatch
             strSQL = clsBatchCard.GetSQL_FML_BatchCard(typConnection, "WHERE BC.ParentBatchCardID = " & typParentBatch.ID & " AND BC.StatusID <> " & lStatusID)
             dstChildBatches = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstChildBatches)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ' A card with no children counts as success.
@@ -1140,7 +1140,7 @@ ExitFrom:
             strSQL = "EXEC FML_MasterBatchGetSubBatches " & lMasterBatchID.ToString
             Dim dstPL As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstPL)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.True
@@ -1490,7 +1490,7 @@ ExitFrom:
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLevel)
                 Case TrueFalseErrorType.False
                     typMasterBatch._ParentBatchCardID = dstLevel.Tables(0).Rows(0)("ParentBatchCardID")
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -1502,7 +1502,7 @@ ExitFrom:
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLevel)
                 Case TrueFalseErrorType.False
                     typMasterBatch._HasChildren = True
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
             End Select
@@ -1514,7 +1514,7 @@ ExitFrom:
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLevel)
                     Case TrueFalseErrorType.False
                         typMasterBatch._TopMostMasterBatchNumber = dstLevel.Tables(0).Rows(0)("BatchNumber")
-                    Case TrueFalseErrorType.Other
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select            
             End If
@@ -1576,7 +1576,7 @@ ExitFrom:
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBCPartsCalc)
                     Case TrueFalseErrorType.False
                         Return True
-                    Case TrueFalseErrorType.Other
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
             End If
@@ -1600,7 +1600,7 @@ ExitFrom:
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBC)
                 Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -1618,7 +1618,7 @@ ExitFrom:
             strSQL = "SELECT TOP 1 StatusID FROM FML_BatchCard WHERE MasterBatchID = " & lMasterBatchID
             Dim dstBC As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBC)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     lStatusID = dstBC.Tables(0).Rows(0)("StatusID")
@@ -1671,7 +1671,7 @@ ExitFrom:
                     Next
                     typConnection.chlHandler.MLMsg_Handler("clsMasterBatch_RecordsLocked", MsgBoxStyle.Exclamation, {strError})
                     Return False
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.True
@@ -1704,7 +1704,7 @@ ExitFrom:
                         Return False
                     End If
 
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
 
@@ -1757,7 +1757,7 @@ ExitFrom:
             Dim dstLines As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             ' Returns Nothing on a query error. An empty result still returns the dataset.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLines)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return Nothing
                 Case Else
@@ -1785,7 +1785,7 @@ ExitFrom:
             strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
             dstLines = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLines)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                     bPassedEdits = True
@@ -1848,7 +1848,7 @@ ExitFrom:
             strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
             dstBatchCards = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBatchCards)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case Else
@@ -1966,7 +1966,7 @@ ExitFrom:
             strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
             Dim dstBatchCards As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBatchCards)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case Else
@@ -2036,7 +2036,7 @@ ExitFrom:
             strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
             dstBC = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBC)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case Else
@@ -2113,7 +2113,7 @@ NoWhereClause:
 
             dstDetails = chlHandler.DatabaseObject.GetDataSet(strSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstDetails)
-                Case TrueFalseErrorType.Other
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.True

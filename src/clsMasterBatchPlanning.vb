@@ -435,7 +435,7 @@ Public Class clsMasterBatchPlanning
                                                 typConnection, _
                                                 sUser, _
                                                 sWorkCentre, _
-                                                0) <> DBConnector.TrueFalseErrorType.FALSE) Then
+                                                0) <> DBConnector.TrueFalseErrorType.False) Then
                             Msg.Append(typConnection.chlHandler.GetMLMessage("clsPlanMoveScheduledItems_13", New String() {sWorkCentre, sUser}) & vbCrLf)
                             bWorkCentreLocked = True
                         End If
@@ -460,7 +460,7 @@ Public Class clsMasterBatchPlanning
                                                 typConnection, _
                                                 sUser, _
                                                 sWorkCentre, _
-                                                0) <> DBConnector.TrueFalseErrorType.FALSE) Then
+                                                0) <> DBConnector.TrueFalseErrorType.False) Then
                             Msg.Append(typConnection.chlHandler.GetMLMessage("clsPlanMoveScheduledItems_14", New String() {sWorkCentre, sUser}) & vbCrLf)
                             bWorkCentreLocked = True
                         End If
@@ -569,7 +569,7 @@ Public Class clsMasterBatchPlanning
                                         typConnection, _
                                         sUser, _
                                         sBatchCard, _
-                                        0) <> DBConnector.TrueFalseErrorType.FALSE) Then
+                                        0) <> DBConnector.TrueFalseErrorType.False) Then
                     Msg.Append(typConnection.chlHandler.GetMLMessage("clsPlanMoveScheduledItems_2", New String() {sBatchCard, sUser}) & vbCrLf)
                     bNotLocked = False
                 End If
@@ -591,7 +591,7 @@ Public Class clsMasterBatchPlanning
                                             typConnection, _
                                             sUser, _
                                             sBatchCard, _
-                                            0) <> DBConnector.TrueFalseErrorType.FALSE) Then
+                                            0) <> DBConnector.TrueFalseErrorType.False) Then
                         Msg.Append(typConnection.chlHandler.GetMLMessage("clsPlanMoveScheduledItems_1", New String() {sBatchCard, sUser}) & vbCrLf)
                         bNotLocked = False
                     End If
@@ -1108,7 +1108,7 @@ Public Class clsMasterBatchPlanning
             'get the record
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     Dim lrow As Long
                     For lrow = 0 To ds.Tables(0).Rows.Count - 1
                         Dim typFMWorkcentre As New cls_FML_FMWorkCentre
@@ -1147,10 +1147,10 @@ Public Class clsMasterBatchPlanning
                         End If
                     Next
 
-                Case DBConnector.TrueFalseErrorType.ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                 typConnection.dbcConnector.GetErrorException(), vbCritical)
-                Case DBConnector.TrueFalseErrorType.TRUE
+                Case DBConnector.TrueFalseErrorType.True
                     'no records found
 
             End Select
@@ -1185,7 +1185,7 @@ Public Class clsMasterBatchPlanning
             'get the record
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     Dim lrow As Long
                     For lrow = 0 To ds.Tables(0).Rows.Count - 1
                         Dim typProcedure As New cls_FML_Procedure
@@ -1194,10 +1194,10 @@ Public Class clsMasterBatchPlanning
                             aProcBuff.Add(typProcedure.ID, typProcedure)
                         End If
                     Next
-                Case DBConnector.TrueFalseErrorType.ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                 typConnection.dbcConnector.GetErrorException(), vbCritical)
-                Case DBConnector.TrueFalseErrorType.TRUE
+                Case DBConnector.TrueFalseErrorType.True
                     'no records found
 
             End Select
@@ -1263,7 +1263,7 @@ Public Class clsMasterBatchPlanning
             Dim sSQL As String = "EXEC FML_MasterBatchGetSubBatches " & lMasterBatchID.ToString
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     Dim sBatches As String = CStr(ds.Tables(0).DefaultView(0)(0))
                     Dim sBatchDepths As String = CStr(ds.Tables(0).DefaultView(0)(1))
                     Dim myBatchArray() As String = sBatches.Split(","c)
@@ -1295,11 +1295,11 @@ Public Class clsMasterBatchPlanning
                     sBC_ID_List = sBatches
                     Exit Try
 
-                Case DBConnector.TrueFalseErrorType.TRUE
+                Case DBConnector.TrueFalseErrorType.True
                     'there are no Master batches to plan
                     Exit Try
 
-                Case DBConnector.TrueFalseErrorType.ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                 typConnection.dbcConnector.GetErrorException(), vbCritical)
                     Exit Try
@@ -1369,7 +1369,7 @@ Public Class clsMasterBatchPlanning
 
                 Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                    Case DBConnector.TrueFalseErrorType.FALSE
+                    Case DBConnector.TrueFalseErrorType.False
                         Dim lrow As Long
                         For lrow = 0 To ds.Tables(0).Rows.Count - 1
                             Dim lObjFMBC As New cls_FML_BatchCard
@@ -1383,12 +1383,12 @@ Public Class clsMasterBatchPlanning
                         Next lrow
                         bBatchCardsLoaded = True
 
-                    Case DBConnector.TrueFalseErrorType.ERROR
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                             typConnection.dbcConnector.GetErrorException(), vbCritical)
                         Exit Try
 
-                    Case DBConnector.TrueFalseErrorType.TRUE
+                    Case DBConnector.TrueFalseErrorType.True
                         Exit Try
                 End Select
 
@@ -1414,7 +1414,7 @@ Public Class clsMasterBatchPlanning
                     'get the record
                     ds = typConnection.dbcConnector.GetDataSet(sSQL)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                        Case DBConnector.TrueFalseErrorType.FALSE
+                        Case DBConnector.TrueFalseErrorType.False
                             Dim lrow As Long
                             For lrow = 0 To ds.Tables(0).Rows.Count - 1
                                 Dim lrow2 As Long
@@ -1490,7 +1490,7 @@ Public Class clsMasterBatchPlanning
                                     End If
                                 Next lrow2
                             Next lrow
-                        Case DBConnector.TrueFalseErrorType.ERROR
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                 typConnection.dbcConnector.GetErrorException(), vbCritical)
                     End Select
@@ -2591,12 +2591,12 @@ Public Class clsMasterBatchPlanning
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     sProductGroup = ds.Tables(0).DefaultView(0)("ProductGroupCode").ToString()
                     lProductGroupID = CLng(Val(ds.Tables(0).DefaultView(0)("ProductGroupID").ToString()))
-                Case DBConnector.TrueFalseErrorType.TRUE
+                Case DBConnector.TrueFalseErrorType.True
                     'ds is empty
-                Case DBConnector.TrueFalseErrorType.ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                         typConnection.dbcConnector.GetErrorException, vbCritical)
             End Select

@@ -16,7 +16,7 @@ Public Class clsMasterBatchStatusVar
 
     Public Shared Function GetValue(ByVal eStatus As eMasterBatchStatus, _
                         ByVal typConnection As clsConnectionVars, _
-                        Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.TranslationValue) As String
+                        Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
         Dim sValue As String = ""
 
         Try

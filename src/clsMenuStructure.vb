@@ -257,7 +257,7 @@ Public Class clsMenuStructure
 			dsDataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataSet)
-				Case TrueFalseErrorType.ErrorOccurred
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 				Case TrueFalseErrorType.False
 					For Each drwDataRow In dsDataSet.Tables(0).Rows
@@ -289,7 +289,7 @@ Public Class clsMenuStructure
 			dsDataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataSet)
-				Case TrueFalseErrorType.ErrorOccurred
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 				Case TrueFalseErrorType.False
 					For Each drwDataRow In dsDataSet.Tables(0).Rows
@@ -325,7 +325,7 @@ Public Class clsMenuStructure
 
 			Dim dsChildren As DataSet = typConnection.dbcConnector.GetDataSet("SELECT * FROM [MenuStructure] WHERE [ParentID] = " & typMenuStructure.ID)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsChildren)
-				Case TrueFalseErrorType.ErrorOccurred
+				Case TrueFalseErrorType.Error
 					'SELECT error.
 					typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 

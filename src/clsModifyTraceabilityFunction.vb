@@ -1044,7 +1044,7 @@ Public Class clsModifyTraceabilityFunction
             ' stock.
             sSQL &= " AND SOHQty <> 0 "
 
-            Dim typPWHB As clsProductWarehouseBatchBin
+            Dim typPWHB As cls_WMS_ProdWHBatchBin
             typPWHB = clsProductWarehouseBatchBin.GetWMS_ProdWHBatchBin(sSQL, _typConnection)
 
             If typPWHB.SOHQty = 0 Then
@@ -1122,62 +1122,62 @@ Public Class clsModifyTraceabilityFunction
                     bReturn = True
                     Exit Try
                 Case "[WMS_StockSnapshotDetail]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      164, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      164, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[Stocktake]"
                     sRefTableID = "StockSnapshotID"
                     sRefTableRef = "SnapshotNo"
                 Case "[StocktakeLine]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      164, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      164, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[Stocktake]"
                     sRefTableID = "StocktakeID"
                     sRefTableRef = "SnapshotNo"
                 Case "[FML_BatchCardCompletion]", "[FML_BatchCardCompletePart]", "[FML_BatchCardOverCompLog]", "[FML_BatchCardPartsUsed]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      105, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      105, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[FML_BatchCard]"
                     sRefTableID = "BatchCardID"
                     sRefTableRef = "BatchNumber"
                 Case "[CustomerOrderBatchDetail]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      33, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      33, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[CustomerOrder]"
                     sRefTableID = "CustomerOrderID"
                     sRefTableRef = "OrderNo"
                 Case "[MFG_JobCompleteLine]", "[MFG_JobPartsUsed]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      94, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      94, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[MFG_Job]"
                     sRefTableID = "JobID"
                     sRefTableRef = "JobNumber"
                 Case "[PurchaseCreditBatchDetail]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      174, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      174, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[PurchaseCredit]"
                     sRefTableID = "PurchaseCreditID"
                     sRefTableRef = "Reference"
                 Case "[PurchaseOrderBatchDetail]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      87, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      87, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[PurchaseOrder]"
                     sRefTableID = "PurchaseOrderID"
                     sRefTableRef = "OrderNo"
                 Case "[SalesOrderBatchDetail]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      91, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      91, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[SalesOrder]"
                     sRefTableID = "SalesOrderID"
                     sRefTableRef = "OrderNo"
                 Case "[StockMovementBatchDetail]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      199, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      199, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[StockMovement]"
                     sRefTableID = "StockMovementID"
                     sRefTableRef = "StockMovementNo"
                 Case "[FML_BatchPickJobBatchBin]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      105, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      105, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[FML_BatchCard]"
                     sRefTableID = "BatchCardID"
                     sRefTableRef = "BatchNumber"
@@ -1202,8 +1202,8 @@ Public Class clsModifyTraceabilityFunction
                     End If
                     sAddSQL &= GetSQL_CurrentTraceClause("C.", False)
                 Case "[StockOrderBatch]", "[StockOrderBatchDetail]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      59, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      59, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[StockOrder]"
                     sRefTableID = "StockOrderID"
                     sRefTableRef = "OrderNo"
@@ -1220,8 +1220,8 @@ Public Class clsModifyTraceabilityFunction
                     End If
                     sAddSQL &= GetSQL_CurrentTraceClause("C.", False)
                 Case "[MFG_PickJobBatchBin]"
-                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      94, ManageParameters.SearchParam_SortByTypes.NAME)
+                    lRefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      94, ManageParameters.SearchParam_SortByTypes.ID)
                     sRefTable = "[MFG_Job]"
                     sRefTableID = "JobID"
                     sRefTableRef = "JobNumber"
@@ -1307,8 +1307,8 @@ Public Class clsModifyTraceabilityFunction
                     Dim recLock As cls_RecordLock
 
                     recLock = New cls_RecordLock
-                    recLock.RefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      189, ManageParameters.SearchParam_SortByTypes.NAME)
+                    recLock.RefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      189, ManageParameters.SearchParam_SortByTypes.ID)
                     recLock.ReferenceID = .WorkCentreID
                     recLock.ReferenceID_2 = .ShiftID
                     recLock.ReferenceDate = .CompletionDate.Value
@@ -1318,8 +1318,8 @@ Public Class clsModifyTraceabilityFunction
                     End If
 
                     recLock = New cls_RecordLock
-                    recLock.RefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.RefID,
-                                                                      153, ManageParameters.SearchParam_SortByTypes.NAME)
+                    recLock.RefTypeID = _typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
+                                                                      153, ManageParameters.SearchParam_SortByTypes.ID)
                     ' The day lock is keyed on the ticks of the completion date's midnight.
                     ' Completions at 08:00 and at 22:00 on the same day give the same key and so
                     ' share one lock.

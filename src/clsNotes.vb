@@ -42,7 +42,7 @@ Public Class clsNotes
                         r._ProductCode = .Item("ProductCode").ToString
                         r._BatchNumber = .Item("BatchNumber").ToString
                     End With
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     With typConnection
                         .chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End With

@@ -53,22 +53,22 @@ Public Class clsNumberInWords
 
          ' Each fixed word comes from TRANSLATIONS; a blank result falls back to the English
          ' word.
-         _hstWords.Item("Dollar") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.FieldID, "Dollar", SearchParam_SortByTypes.Field1)
+         _hstWords.Item("Dollar") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Dollar", SearchParam_SortByTypes.Description)
          If _hstWords.Item("Dollar") = "" Then _hstWords.Item("Dollar") = "Dollar"
 
-         _hstWords.Item("Dollars") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.FieldID, "Dollars", SearchParam_SortByTypes.Field1)
+         _hstWords.Item("Dollars") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Dollars", SearchParam_SortByTypes.Description)
          If _hstWords.Item("Dollars") = "" Then _hstWords.Item("Dollars") = "Dollars"
 
-         _hstWords.Item("Cent") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.FieldID, "Cent", SearchParam_SortByTypes.Field1)
+         _hstWords.Item("Cent") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Cent", SearchParam_SortByTypes.Description)
          If _hstWords.Item("Cent") = "" Then _hstWords.Item("Cent") = "Cent"
 
-         _hstWords.Item("Cents") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.FieldID, "Cents", SearchParam_SortByTypes.Field1)
+         _hstWords.Item("Cents") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Cents", SearchParam_SortByTypes.Description)
          If _hstWords.Item("Cents") = "" Then _hstWords.Item("Cents") = "Cents"
 
-         _hstWords.Item("and") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.FieldID, "and", SearchParam_SortByTypes.Field1)
+         _hstWords.Item("and") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "and", SearchParam_SortByTypes.Description)
          If _hstWords.Item("and") = "" Then _hstWords.Item("and") = "and"
 
-         _hstWords.Item("ZeroCents") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.FieldID, "zero cents", SearchParam_SortByTypes.Field1)
+         _hstWords.Item("ZeroCents") = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "zero cents", SearchParam_SortByTypes.Description)
          If _hstWords.Item("ZeroCents") = "" Then _hstWords.Item("ZeroCents") = "zero cents"
 
          ' Words_Money compares against this, ignoring case, to choose the singular "Dollar" or
@@ -76,7 +76,7 @@ Public Class clsNumberInWords
          _sOne = _hstWords.Item("1")
 
          ' Check whether we use the alternative translations... OR use the standard ones
-         _bAltTranslation = clsCommonFunctions.YesNoToBoolean(Val(typConnection.prmParameters.GetParamID("SYS_PREFERENCES", SearchParam_Types.FieldID, "ALTNUMBERTRANSLATION", SearchParam_SortByTypes.Field3)), typConnection)
+         _bAltTranslation = clsCommonFunctions.YesNoToBoolean(Val(typConnection.prmParameters.GetParamID("SYS_PREFERENCES", SearchParam_Types.Code, "ALTNUMBERTRANSLATION", SearchParam_SortByTypes.ID)), typConnection)
 
          If _bAltTranslation Then
             ' We are using the alternative translations
@@ -84,7 +84,7 @@ Public Class clsNumberInWords
             _sSpace = ""
             _sComma = ""
             Dim sAlphas As String
-            sAlphas = typConnection.prmParameters.GetParamID("SYS_PREFERENCES", SearchParam_Types.FieldID, "ALTNUMBERTRANSLATION", SearchParam_SortByTypes.Field8)
+            sAlphas = typConnection.prmParameters.GetParamID("SYS_PREFERENCES", SearchParam_Types.Code, "ALTNUMBERTRANSLATION", SearchParam_SortByTypes.Description)
 
             sAlphas &= "    "  ' This is in case the 15th alpha is empty; because painterbase seems to treat an empty string in a 60 character string as 1 space.  So... 15 x 4 = 60
             ' Padding first means Substring(0, 4) cannot throw on a short value. The positions

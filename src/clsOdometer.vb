@@ -21,7 +21,7 @@ Public Class clsOdometer
             ' = 0 for "not found".
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.ErrorOccurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Case TrueFalseErrorType.[False]
@@ -63,11 +63,11 @@ Public Class clsOdometer
             If _lOdomReadingType_Install = 0 Then
 
                 _lOdomReadingType_Install = typConnection.prmParameters.GetParamID("ODOMETER_READ_TYPE", _
-                                                                                   ManageParameters.SearchParam_Types.SearchParam_ByKey, 11, _
-                                                                                   ManageParameters.SearchParam_SortByTypes.SortBy_Code)
+                                                                                   ManageParameters.SearchParam_Types.NumField1, 11, _
+                                                                                   ManageParameters.SearchParam_SortByTypes.Code)
                 _lOdomReadingType_Retire = typConnection.prmParameters.GetParamID("ODOMETER_READ_TYPE", _
-                                                                                   ManageParameters.SearchParam_Types.SearchParam_ByKey, 12, _
-                                                                                   ManageParameters.SearchParam_SortByTypes.SortBy_Code)
+                                                                                   ManageParameters.SearchParam_Types.NumField1, 12, _
+                                                                                   ManageParameters.SearchParam_SortByTypes.Code)
             End If
 
             ' Every later step runs only while bResult stays True. The first failure skips the

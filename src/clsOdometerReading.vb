@@ -343,7 +343,7 @@ Public Class clsOdometerReading
             End If
 
             If Not bDoNoCommit Then
-                bResult = CommonLibrary.clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+                bResult = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
             Else
                 ' Runs the batch inside the caller's open transaction.
                 bResult = typConnection.dbcConnector.ExecTransaction(sSQL)

@@ -27,11 +27,11 @@ Public Class clsOpenTimes
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     ' No records found
-                Case DBConnector.TrueFalseErrorType.ErrorReading
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     ' iRow must be a valid row index, or the error is reported and an empty
                     ' structure is returned.
                     Dim drwCurrentDataRow As DataRow = dtsDataset.Tables(0).Rows(iRow)
@@ -340,7 +340,7 @@ Public Class clsOpenTimes
 
             dtsData = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ErrorReading
+                Case DBConnector.TrueFalseErrorType.Error
                     ' An error occurred while trying to find the record. Handle the error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else
@@ -483,7 +483,7 @@ Public Class clsOpenTimes
                             ' The grid is updated only on exactly one match. The typed text is
                             ' replaced by the parameter code, and the end day is set to the same
                             ' day.
-                            If _typConnection.prmParameters.SearchParamID("DAYOFWEEK", ManageParameters.SearchParam_Types.DayOfWeekShortDescription, strCurrentValue, lDayOfWeekID, Nothing) = ManageParameters.RecordsFound.OneRecord Then
+                            If _typConnection.prmParameters.SearchParamID("DAYOFWEEK", ManageParameters.SearchParam_Types.Code, strCurrentValue, lDayOfWeekID, Nothing) = ManageParameters.RecordsFound.OneRecord Then
                                 paramCurrent = _typConnection.prmParameters.GetParamClass("DAYOFWEEK", lDayOfWeekID)
                                 _grdOpenTimes.Item(iRow, _iColStartDayID) = lDayOfWeekID
                                 _grdOpenTimes.Item(iRow, iCol) = paramCurrent.Code

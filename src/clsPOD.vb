@@ -88,7 +88,7 @@ Public Class clsPOD
                 dsPODInfo = .GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dsPODInfo)
-                    Case DBConnector.TrueFalseErrorType.Normal
+                    Case DBConnector.TrueFalseErrorType.False
                         With dsPODInfo.Tables(0).Rows(0)
                             GetPODClass.ConsignmentID = lConsignmentID
                             If Not IsDBNull(.Item("ActualDeliveryDate")) Then
@@ -101,7 +101,7 @@ Public Class clsPOD
                             GetPODClass.PODImageFilename = .Item("PODImageFilename")
                             GetPODClass.PODID = CLng(.Item("PODID"))
                         End With
-                    Case DBConnector.TrueFalseErrorType.Critical_Error
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException(), MsgBoxStyle.Critical)
                 End Select
             End With
@@ -268,7 +268,7 @@ CleanUp:
 
             ' This always uses the "Default" location and never the cached or WEB path that
             ' GetPODDetail reads from.
-            typFileStruct.DirectoryFullPath = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", 1, "Default").TextField1
+            typFileStruct.DirectoryFullPath = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", SearchParam_SortByTypes.Code, "Default").TextField1
 
             typFileStruct.FileContent = GetFileContent(sFilePathAndName, typConnection)
 
@@ -304,11 +304,11 @@ CleanUp:
             ' The path is resolved once per process. An empty WEB setting falls back to DEFAULT.
             If IsNothing(_sImagePath) Then
                 If bFromWeb = True Then
-                    _sImagePath = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", 1, "WEB").TextField1
+                    _sImagePath = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", SearchParam_SortByTypes.Code, "WEB").TextField1
                 End If
 
                 If _sImagePath = "" Then
-                    _sImagePath = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", 1, "DEFAULT").TextField1
+                    _sImagePath = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", SearchParam_SortByTypes.Code, "DEFAULT").TextField1
                 End If
 
                 'Check if a path delimiter is required

@@ -260,7 +260,7 @@ Public Class clsPODPrint
                         If Not IsDBNull(docItem.Tables(0).Rows(0)("NumItems")) Then
                             iNumItems = CInt(docItem.Tables(0).Rows(0)("NumItems"))
                         End If
-                    Case DBConnector.TrueFalseErrorType.ErrorOccured
+                    Case DBConnector.TrueFalseErrorType.Error
                         _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
 
@@ -292,7 +292,7 @@ Public Class clsPODPrint
                         If Not IsDBNull(docItem.Tables(0).Rows(0)("NumPallets")) Then
                             iNumPallets = CInt(docItem.Tables(0).Rows(0)("NumPallets"))
                         End If
-                    Case DBConnector.TrueFalseErrorType.ErrorOccured
+                    Case DBConnector.TrueFalseErrorType.Error
                         _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
 

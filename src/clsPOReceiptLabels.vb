@@ -46,7 +46,7 @@ Public Class clsPOReceiptLabels
             GetReceiptLabelCountData = typConnection.dbcConnector.GetDataSet(strSQL)
 
             ' Only a failed read is reported. An empty but successful result is returned silently.
-            If typConnection.dbcConnector.DatasetIsEmpty(GetReceiptLabelCountData) = TrueFalseErrorType.Failed Then
+            If typConnection.dbcConnector.DatasetIsEmpty(GetReceiptLabelCountData) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End If
 
@@ -149,7 +149,7 @@ Public Class clsPOReceiptLabels
                                                          "           AND StorageUOM.ProductID = PR.ID "
             ' Only the YES value uses the product's own storage UOM. Any other value takes the
             ' largest-factor UOM.
-            If lDefaultStorageUOM = clsParamVar.GetID(typConnection, "YESNO", 1, ReturnTypes.ReturnLong, False) Then   '1 = YES paramid 
+            If lDefaultStorageUOM = clsParamVar.GetID(typConnection, "YESNO", 1, ReturnTypes.NumField1, False) Then   '1 = YES paramid 
                 GetSQL_ReceiptLabelCount += "       AND StorageUOM.UOMID = PR.Storage_UOMID " & vbNewLine                         'Default Storage UOM
             Else
                 ' The largest ConversionQty is the biggest pack size, so it gives the fewest
@@ -206,7 +206,7 @@ Public Class clsPOReceiptLabels
             Dim typLabelDetails As LabelDetails
             Dim lPurchaseOrderStatusIDReceipted As Long
 
-            lPurchaseOrderStatusIDReceipted = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 2, ReturnTypes.ReturnLong, False)      'Receipted
+            lPurchaseOrderStatusIDReceipted = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 2, ReturnTypes.NumField1, False)      'Receipted
 
             ' The template is chosen from the first row only. All rows belong to the one order
             ' filtered in the query. With no rows this lookup throws, and Print returns False
@@ -436,8 +436,8 @@ Public Class clsPOReceiptLabels
 
             If typProductTraceability.UseByDateEnterable AndAlso _
                     typLabelDetails.UseByDate.Year > 1 Then
-                lngGSCode = clsParamVar.GetID(typConnection, "ICS_FIELD", 3, ReturnTypes.ReturnLong, False)                            'This is UseByDate
-                strGSIdentifier = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.ReturnString, lngGSCode, ReturnTypes.ReturnID, False, False)
+                lngGSCode = clsParamVar.GetID(typConnection, "ICS_FIELD", 3, ReturnTypes.NumField1, False)                            'This is UseByDate
+                strGSIdentifier = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, lngGSCode, ReturnTypes.Code, False, False)
                 ' An empty prefix parameter leaves the field out completely, rather than adding a
                 ' value without its identifier.
                 If strGSIdentifier <> "" Then GetBatchBarcode += strGSIdentifier & _
@@ -445,8 +445,8 @@ Public Class clsPOReceiptLabels
             End If
             If typProductTraceability.ManufactureDateEnterable AndAlso _
                     typLabelDetails.MfgDate.Year > 1 Then
-                lngGSCode = clsParamVar.GetID(typConnection, "ICS_FIELD", 7, ReturnTypes.ReturnLong, False)                            'This is MfgDate
-                strGSIdentifier = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.ReturnString, lngGSCode, ReturnTypes.ReturnID, False, False)
+                lngGSCode = clsParamVar.GetID(typConnection, "ICS_FIELD", 7, ReturnTypes.NumField1, False)                            'This is MfgDate
+                strGSIdentifier = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, lngGSCode, ReturnTypes.Code, False, False)
                 If strGSIdentifier <> "" Then GetBatchBarcode += strGSIdentifier & _
                 typLabelDetails.MfgDate.ToString("yyMMdd")
             End If
@@ -456,8 +456,8 @@ Public Class clsPOReceiptLabels
             If typProductTraceability.BatchSerialEnterable AndAlso _
                     typLabelDetails.Batch <> "" AndAlso _
                     typLabelDetails.BatchDataExists Then
-                lngGSCode = clsParamVar.GetID(typConnection, "ICS_FIELD", 2, ReturnTypes.ReturnLong, False)                            'This is Batch/Serial
-                strGSIdentifier = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.ReturnString, lngGSCode, ReturnTypes.ReturnID, False, False)
+                lngGSCode = clsParamVar.GetID(typConnection, "ICS_FIELD", 2, ReturnTypes.NumField1, False)                            'This is Batch/Serial
+                strGSIdentifier = clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, lngGSCode, ReturnTypes.Code, False, False)
                 If strGSIdentifier <> "" Then GetBatchBarcode += strGSIdentifier & _
                 Left(typLabelDetails.Batch, 30)
             End If
@@ -542,7 +542,7 @@ Public Class clsPOReceiptLabels
             Dim typDefaultValues As New clsDefaultValueVar(typConnection, "PURCHASE_ORDER")
             Dim lngStorageUOM As Long
 
-            lngPOLineStatusReceipted = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 2, ReturnTypes.ReturnLong, False)
+            lngPOLineStatusReceipted = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 2, ReturnTypes.NumField1, False)
             lngStorageUOM = typDefaultValues.GetValue_DefaultValue("LABEL_STORAGE_UOM")
 
             strSQL = "SELECT TOP 1 PurchaseOrderLine.ID AS LineID, PurchaseOrder.ID AS PurchaseOrderID, ReceiptDate "
@@ -566,7 +566,7 @@ Public Class clsPOReceiptLabels
             strSQL += " INNER JOIN PurchaseOrderLine ON PurchaseOrderLine.PurchaseOrderID = PurchaseOrder.ID "
             strSQL += " AND PurchaseOrderLine.ProductID = " & typProdWHBatchBin.ProductID
             strSQL += " AND PurchaseOrder.WarehouseID = " & typProdWHBatchBin.WarehouseID
-            strSQL += " AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 2, ReturnTypes.ReturnLong, False)
+            strSQL += " AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 2, ReturnTypes.NumField1, False)
             strSQL += " INNER JOIN PurchaseOrderBatchDetail ON PurchaseOrderBatchDetail.PurchaseOrderLineID = PurchaseOrderLine.ID  "
             strSQL += " AND PurchaseOrderBatchDetail.SerialBatch = " & typConnection.dbcConnector.Str2SQL(typProdWHBatchBin.Serial_Batch)
             ' ISNULL maps NULL on both sides to the same value, so two missing dates count as
@@ -585,7 +585,7 @@ Public Class clsPOReceiptLabels
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.[False]
                     'Data found, carry on
-                Case TrueFalseErrorType.Failed
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     typConnection.dbcConnector.ClearErrorException()
                     Exit Function

@@ -19,9 +19,9 @@ Public Class clsPOSActivityLog
         Dim typPOSActivityLogList As New List(Of cls_POSActivityLog)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     Exit Try
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Try
             End Select

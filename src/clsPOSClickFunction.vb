@@ -19,7 +19,7 @@ Public Class clsPOSClickFunction
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Non_Empty
+                Case DBConnector.TrueFalseErrorType.False
 
                     For Each rwMain As DataRow In dtsDataset.Tables(0).Rows
 
@@ -47,7 +47,7 @@ Public Class clsPOSClickFunction
                         lstPOSClickFunctions.Add(typPOSClickFunction)
                     Next
 
-                Case DBConnector.TrueFalseErrorType.Error_Occured
+                Case DBConnector.TrueFalseErrorType.Error
 
                     ' The connector holds the error. It is reported here and the empty list is
                     ' returned.

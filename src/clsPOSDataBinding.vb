@@ -51,7 +51,7 @@ Public Class clsPOSDataBinding
 
                     Next
 
-                Case DBConnector.TrueFalseErrorType.Err_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 

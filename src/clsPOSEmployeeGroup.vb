@@ -13,11 +13,11 @@ Public Class clsPOSEmployeeGroup
         Dim typEntity As New cls_POSEmployeeGroup
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)        ' Check if Dataset is Empty
-                Case TrueFalseErrorType.ErrorHasOccurs
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     ' empty dataset
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(iRow)
                         typEntity.ID = .Item("ID")
                         ' ToString turns a DBNull Name or Description into an empty string.
@@ -41,11 +41,11 @@ Public Class clsPOSEmployeeGroup
         Dim cCollection As New List(Of cls_POSEmployeeGroup)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)        ' Check if Dataset is Empty
-                Case TrueFalseErrorType.ErrorHasOccurs
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     ' empty dataset
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' If a row throws partway through, the catch below still returns the
                     ' groups added so far, so the list can be partial.
                     For Each oRow As DataRow In dtsDataset.Tables(0).Rows
@@ -278,12 +278,12 @@ Public Class clsPOSEmployeeGroup
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
                 ' A failed lookup returns False, the same answer as "name is free", so callers
                 ' cannot tell the two apart.
-                Case TrueFalseErrorType.ErrorHasOccurs
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return False
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception

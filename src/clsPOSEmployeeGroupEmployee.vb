@@ -25,7 +25,7 @@ Public Class clsPOSEmployeeGroupEmployee
 				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 					Exit Try
-				Case TrueFalseErrorType.TRUE
+				Case TrueFalseErrorType.True
 					Exit Try
 			End Select
 

@@ -17,7 +17,7 @@ Public Class clsPOSEmployeeGroupFunction
             ' the blank object with no report.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     ' iRow must be a valid row index. If it is out of range, the exception is
                     ' caught and the blank object created above is returned.
                     With dtsDataset.Tables(0).Rows(iRow)
@@ -27,7 +27,7 @@ Public Class clsPOSEmployeeGroupFunction
                         returnPOSEmployeeGroupFunctionArray.ReferenceTypeID = .Item("ReferenceTypeID").ToString
                     End With
 
-                Case DBConnector.TrueFalseErrorType.Fail
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 
             End Select
@@ -46,7 +46,7 @@ Public Class clsPOSEmployeeGroupFunction
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     ' Every row becomes one object. If a row throws, the list keeps the rows
                     ' already added and is still returned.
                     For Each row As DataRow In dtsDataset.Tables(0).Rows
@@ -63,7 +63,7 @@ Public Class clsPOSEmployeeGroupFunction
 
                     Next
 
-                Case DBConnector.TrueFalseErrorType.Fail
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 
             End Select

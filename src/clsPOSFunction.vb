@@ -18,7 +18,7 @@ Public Class clsPOSFunction
             ' Only the True result reads a row. On Failure the error is reported, and in every
             ' case other than True the new object comes back with its default values.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                     ' iRow picks which row of the first table to map, the first by default. An
@@ -54,7 +54,7 @@ Public Class clsPOSFunction
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                     For Each dtsRow As DataRow In dtsDataset.Tables(0).Rows
@@ -453,7 +453,7 @@ Public Class clsPOSFunction
             Dim dstDataset As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ' Any row means the name is taken. A failed query is reported and treated as not

@@ -14,7 +14,7 @@ Public Class clsPOSGrid
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     ' iRow must be a valid row index. An index that is out of range is caught
                     ' below and the blank object is returned.
                     dtrDatarow = dtsDataset.Tables(0).Rows(iRow)
@@ -30,10 +30,10 @@ Public Class clsPOSGrid
                         ' ReferenceTypeID is not a column. It comes from the
                         ' POS_ATTRIBUTE_REFERENCE parameter for POS_Grid and ties the grid to its
                         ' attributes, click functions and data bindings.
-                        .ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.Unknown, ePOSAttributeReference.POS_Grid, False).ID
+                        .ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Grid, False).ID
                     End With
                     dtrDatarow = Nothing
-                Case DBConnector.TrueFalseErrorType.Is_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -54,7 +54,7 @@ Public Class clsPOSGrid
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     For Each dtrDatarow In dtsDataset.Tables(0).Rows
                         Dim newPOSGrid As New cls_POSGrid(typConnection) With {.ID = dtrDatarow.Item("ID")}
                         With newPOSGrid
@@ -65,11 +65,11 @@ Public Class clsPOSGrid
                             .Description = dtrDatarow.Item("Description").ToString
                             ' The reference type is the same POS_Grid parameter for every row,
                             ' looked up once per row.
-                            .ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.Unknown, ePOSAttributeReference.POS_Grid, False).ID
+                            .ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Grid, False).ID
                             lstPOSGridList.Add(newPOSGrid)
                         End With
                     Next
-                Case DBConnector.TrueFalseErrorType.Is_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -134,7 +134,7 @@ Public Class clsPOSGrid
             ' The new ID is read right after the insert and before any child rows, because
             ' attributes, click functions and data bindings all use it as their ReferenceID.
             typPOSGrid.ID = typConnection.dbcConnector.Identity()
-            typPOSGrid.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.Unknown, ePOSAttributeReference.POS_Grid, False).ID
+            typPOSGrid.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Grid, False).ID
             For Each oPOSAttribute As cls_POSAttribute In typPOSGrid.AttributeList
                 oPOSAttribute.ReferenceID = typPOSGrid.ID
                 oPOSAttribute.ReferenceTypeID = typPOSGrid.ReferenceTypeID

@@ -1,5 +1,5 @@
 Imports System.Text
-Imports DBConnector.DBConnector
+Imports DBConnector
 
 Imports ICS_Enums
 
@@ -18,13 +18,13 @@ Public Class clsPOSGroup
         Dim typPOSGroup As New cls_POSGroup
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.NegativeError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name _
                                                          , typConnection.dbcConnector.GetErrorException _
                                                          , MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.Positive
+                Case TrueFalseErrorType.True
                     Return typPOSGroup
-                Case TrueFalseErrorType.Negative
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(iRow)
                         typPOSGroup.ID = .Item("ID")
                         typPOSGroup.POSScreenID = .Item("POSScreenID")
@@ -59,13 +59,13 @@ Public Class clsPOSGroup
         Dim lstPOSGroup As New List(Of cls_POSGroup)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.NegativeError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name _
                                                           , typConnection.dbcConnector.GetErrorException _
                                                           , MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.Positive
+                Case TrueFalseErrorType.True
                     Return lstPOSGroup
-                Case TrueFalseErrorType.Negative
+                Case TrueFalseErrorType.False
 
                     For Each row As DataRow In dtsDataset.Tables(0).Rows
 
@@ -497,14 +497,14 @@ Public Class clsPOSGroup
             ' Negative means rows were found, so the name is taken. A query error is reported and
             ' counts as not taken.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.NegativeError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name _
                                                          , typConnection.dbcConnector.GetErrorException _
                                                          , MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.Negative
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.Positive
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 

@@ -18,7 +18,7 @@ Public Class clsPOSImage
             eErrCode = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case eErrCode
                 ' Fals means the dataset is not empty, so rows are there to read.
-                Case DBConnector.TrueFalseErrorType.Fals
+                Case DBConnector.TrueFalseErrorType.False
                     'POPULATE CLASS DATA MEMBERS
                     Dim drwData As DataRow
                     drwData = dtsDataset.Tables(0).Rows(iRow)
@@ -29,10 +29,10 @@ Public Class clsPOSImage
                     ' ReferenceTypeID is not a column of POSImage. It is the POS_Image entry
                     ' of POS_ATTRIBUTE_REFERENCE, so every image gets the same value. Bindings
                     ' and click links are keyed on ID plus this type.
-                    Dim iTypeID As Long = GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.EnumOnly, ePOSAttributeReference.POS_Image, False).ID
+                    Dim iTypeID As Long = GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_Image, False).ID
                     typReturn.ReferenceTypeID = iTypeID
 
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             End Select
@@ -51,7 +51,7 @@ Public Class clsPOSImage
         Try
             Dim eErrCode = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case eErrCode
-                Case DBConnector.TrueFalseErrorType.Fals
+                Case DBConnector.TrueFalseErrorType.False
                     'POPULATE CLASS DATA MEMBERS
                     For Each drwData As DataRow In dtsDataset.Tables(0).Rows
                         ' typItem is declared As Object, so the members below are resolved at
@@ -64,11 +64,11 @@ Public Class clsPOSImage
                         typItem.Description = drwData("Description").ToString()
                         ' This lookup returns the same value for each row but is repeated once
                         ' per row.
-                        Dim iTypeID As Long = GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.EnumOnly, ePOSAttributeReference.POS_Image, False).ID
+                        Dim iTypeID As Long = GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_Image, False).ID
                         typItem.ReferenceTypeId = iTypeID
                         typReturn.Add(typItem)
                     Next
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As System.Exception
@@ -316,12 +316,12 @@ Public Class clsPOSImage
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 ' On a query error the name is reported as not taken.
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Fals
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.Tru
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As System.Exception

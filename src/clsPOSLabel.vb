@@ -73,12 +73,12 @@ Public Class clsPOSLabel
         Dim typPOSLabel As New cls_POSLabel
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Err : typConnection.chlHandler.Err_Handler( _
+                Case DBConnector.TrueFalseErrorType.Error : typConnection.chlHandler.Err_Handler( _
                                         Reflection.MethodBase.GetCurrentMethod.Name, _
                                         typConnection.dbcConnector.GetErrorException, _
                                         MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True
-                Case TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(iRow)
                         ' CLng throws on a NULL value, so ID and POSGroupID must be non-null.
                         ' ToString turns a NULL Name or Description into "".
@@ -108,12 +108,12 @@ Public Class clsPOSLabel
         Dim typPOSLabels As New List(Of cls_POSLabel)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Err : typConnection.chlHandler.Err_Handler( _
+                Case DBConnector.TrueFalseErrorType.Error : typConnection.chlHandler.Err_Handler( _
                                         Reflection.MethodBase.GetCurrentMethod.Name, _
                                         typConnection.dbcConnector.GetErrorException, _
                                         MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True
-                Case TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     For Each drRow As DataRow In dtsDataset.Tables(0).Rows
                         With drRow
                             Dim typPOSLabel As New cls_POSLabel(typConnection)
@@ -383,13 +383,13 @@ Public Class clsPOSLabel
             Dim dsData As DataSet
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case TrueFalseErrorType.Err : typConnection.chlHandler.Err_Handler( _
+                Case DBConnector.TrueFalseErrorType.Error : typConnection.chlHandler.Err_Handler( _
                                         Reflection.MethodBase.GetCurrentMethod.Name, _
                                         typConnection.dbcConnector.GetErrorException, _
                                         MsgBoxStyle.Critical)
                                         Return False
-                Case TrueFalseErrorType.True : Return False
-                Case TrueFalseErrorType.False : Return True
+                Case DBConnector.TrueFalseErrorType.True : Return False
+                Case DBConnector.TrueFalseErrorType.False : Return True
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex)

@@ -19,7 +19,7 @@ Public Class clsPOSParkedSalesOrder
             ' Err when the check failed. Rows are read only on False.
             Dim typDBConnectorError As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-            If Not typDBConnectorError = DBConnector.TrueFalseErrorType.Err Then
+            If Not typDBConnectorError = DBConnector.TrueFalseErrorType.Error Then
 
                 If typDBConnectorError = DBConnector.TrueFalseErrorType.False Then
 
@@ -348,7 +348,7 @@ Public Class clsPOSParkedSalesOrder
 
             ' Here False from DatasetIsEmpty means rows were found, so the order exists.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False

@@ -97,7 +97,7 @@ Public Class clsPOSProduct
 
             ' Looks up the POS_Product value of the POS_ATTRIBUTE_REFERENCE parameter. Together
             ' with ReferenceID, this marks each attribute as belonging to a product.
-            typPOSProduct.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.VarID, ePOSAttributeReference.POS_Product, False).ID
+            typPOSProduct.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_Product, False).ID
             For Each typAttribute As cls_POSAttribute In typPOSProduct.AttributeList
                 typAttribute.ReferenceID = typPOSProduct.ID
                 typAttribute.ReferenceTypeID = typPOSProduct.ReferenceTypeID

@@ -19,14 +19,14 @@ Public Class clsPOSScreen
         Dim tPOSScreen As New cls_POSScreen(typConnection)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     Dim dtrRow As DataRow = dtsDataset.Tables(0).Rows(iRow)
                     tPOSScreen.ID = dtrRow("ID")
                     tPOSScreen.ScreenName = dtrRow("Name").ToString
                     tPOSScreen.Description = dtrRow("Description").ToString
                     tPOSScreen.Active = dtrRow("Active")
                     dtrRow = Nothing
-                Case TrueFalseErrorType.IsError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
             End Select
         Catch ex As Exception
@@ -44,7 +44,7 @@ Public Class clsPOSScreen
         Dim tPOSScreenList As New List(Of cls_POSScreen)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     For Each dtrRow As DataRow In dtsDataset.Tables(0).Rows
                         Dim tPOSScreen As New cls_POSScreen(typConnection)
                         tPOSScreen.ID = dtrRow("ID")
@@ -52,7 +52,7 @@ Public Class clsPOSScreen
                         tPOSScreen.Description = dtrRow("Description").ToString
                         tPOSScreenList.Add(tPOSScreen)
                     Next
-                Case TrueFalseErrorType.IsError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
             End Select
         Catch ex As Exception
@@ -264,12 +264,12 @@ Public Class clsPOSScreen
             ' A non-empty result means the name is taken. On a lookup error the name reads as
             ' free.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.IsError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return False
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.IsTrue
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception

@@ -26,7 +26,7 @@ Public Class clsPOSTerminalGroup
       ' connector's stored error is reported instead of an exception.
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-        Case TrueFalseErrorType.NotSet
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                typConnection.dbcConnector.GetErrorException, _
                                                MsgBoxStyle.Critical)
@@ -63,7 +63,7 @@ Public Class clsPOSTerminalGroup
     Try
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-        Case TrueFalseErrorType.NotSet
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                typConnection.dbcConnector.GetErrorException, _
                                                MsgBoxStyle.Critical)

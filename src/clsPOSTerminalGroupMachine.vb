@@ -23,9 +23,9 @@ Public Class clsPOSTerminalGroupMachine
 		Try
 			'****populate
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.TrueFalseError_Error
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-				Case TrueFalseErrorType.TrueFalseError_False
+				Case TrueFalseErrorType.False
 					' iRow must be within the row count. An out-of-range index throws and is
 					' reported by the catch.
 					With dtsDataset.Tables(0).Rows(iRow)
@@ -43,7 +43,7 @@ Public Class clsPOSTerminalGroupMachine
 
 				' an empty dataset leaves the new object with its default values, so callers get
 				' an object back even when nothing matched.
-				Case TrueFalseErrorType.TrueFalseError_True
+				Case TrueFalseErrorType.True
 			End Select
 		Catch ex As Exception
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex)
@@ -63,9 +63,9 @@ Public Class clsPOSTerminalGroupMachine
 			'****populate
 			eResult = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 			Select Case eResult
-				Case TrueFalseErrorType.TrueFalseError_Error
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-				Case TrueFalseErrorType.TrueFalseError_False
+				Case TrueFalseErrorType.False
 					' if a row fails to convert, the catch reports it and the list returned holds
 					' only the rows added before that one.
 					For Each dtpRow As System.Data.DataRow In dtsDataset.Tables(0).Rows
@@ -84,7 +84,7 @@ Public Class clsPOSTerminalGroupMachine
 							iPOSTerminalGroupMachines.Add(typPOSTerminalGroupMachine)
 						End With
 					Next dtpRow
-				Case TrueFalseErrorType.TrueFalseError_True
+				Case TrueFalseErrorType.True
 			End Select
 		Catch ex As Exception
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex)
@@ -466,14 +466,14 @@ Public Class clsPOSTerminalGroupMachine
 			dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.TrueFalseError_Error
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					' a query error is reported and treated as "not found", so a caller cannot
 					' tell an error from an absent machine.
 					Return (False)
-				Case TrueFalseErrorType.TrueFalseError_False
+				Case TrueFalseErrorType.False
 					Return (True)  'machine exists
-				Case TrueFalseErrorType.TrueFalseError_True
+				Case TrueFalseErrorType.True
 					Return (False)  'machine does not exist
 			End Select
 
@@ -497,7 +497,7 @@ Public Class clsPOSTerminalGroupMachine
 			Dim sSQL As String = ""
 			Dim dtsDataset As System.Data.DataSet
 
-			If eSearch <> eSearchField.eID Then
+			If eSearch <> eSearchField.ID Then
 				' for a code or description search the query is wrapped and cut to two rows. Two
 				' rows are enough to tell a unique match from an ambiguous one without reading
 				' every row.
@@ -509,7 +509,7 @@ Public Class clsPOSTerminalGroupMachine
 			sSQL += "  [POSTerminalGroupMachine].[MachineName] "
 			sSQL += " FROM [POSTerminalGroupMachine] "
 
-			If eSearch = eSearchField.eID Then
+			If eSearch = eSearchField.ID Then
 				sSQL += " WHERE [POSTerminalGroupMachine].[ID] = " & CStr(lID)
 			Else
 				' the subquery is aliased with the table name so the unqualified MachineName in
@@ -518,9 +518,9 @@ Public Class clsPOSTerminalGroupMachine
 				sSQL += " WHERE "
 
 				Select Case eSearch
-					Case eSearchField.eCode
+					Case eSearchField.Code
 						sSQL += " MachineName = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-					Case eSearchField.eDescription
+					Case eSearchField.Description
 						sSQL += " MachineName = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
 				End Select
 			End If
@@ -528,12 +528,12 @@ Public Class clsPOSTerminalGroupMachine
 			dtsDataset = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
 			Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.TrueFalseError_Error
+				Case TrueFalseErrorType.Error
 					chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
 					Return (False)
-				Case TrueFalseErrorType.TrueFalseError_True
+				Case TrueFalseErrorType.True
 					Return (False)
-				Case TrueFalseErrorType.TrueFalseError_False
+				Case TrueFalseErrorType.False
 					' more than one machine matched the search, so no single record can be
 					' returned.
 					If dtsDataset.Tables(0).Rows.Count > 1 Then

@@ -43,7 +43,7 @@ Public Class clsPOSTextbox
                         ' POS_ATTRIBUTE_REFERENCE parameter for textboxes, is the same for every
                         ' row, and is the key the attribute, binding and click-function links use
                         ' for this control type.
-                        Dim lrefTypeID As Long = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.ValueOnly, ePOSAttributeReference.POS_Textbox, False).ID
+                        Dim lrefTypeID As Long = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Textbox, False).ID
                         typPOSTextbox.ReferenceTypeID = lrefTypeID
 
                     End With
@@ -96,7 +96,7 @@ Public Class clsPOSTextbox
                         typPOSTextbox.Name = drwRow.Item("Name").ToString
                         typPOSTextbox.Description = drwRow.Item("Description").ToString
 
-                        Dim lrefTypeID As Long = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.ValueOnly, ePOSAttributeReference.POS_Textbox, False).ID
+                        Dim lrefTypeID As Long = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Textbox, False).ID
                         typPOSTextbox.ReferenceTypeId = lrefTypeID
 
                         lstPOSTextboxes.Add(typPOSTextbox)
@@ -190,7 +190,7 @@ Public Class clsPOSTextbox
             typPOSTextbox.ID = typConnection.dbcConnector.Identity
 
             ' Set before the loops because each attribute and click function copies it.
-            typPOSTextbox.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.ValueOnly, ePOSAttributeReference.POS_Textbox, False).ID
+            typPOSTextbox.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Textbox, False).ID
 
             'Save POS Attributes
             For Each tmp In typPOSTextbox.AttributeList

@@ -29,7 +29,7 @@ Public Class clsPOSTreeList
                         ' ReferenceTypeID is not a column of POSTreeList. It comes from the
                         ' POS_ATTRIBUTE_REFERENCE parameter for tree lists, so every loaded record
                         ' gets the same value.
-                        Dim typParam As clsParam = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.WithValue, ePOSAttributeReference.POS_TreeList, False)
+                        Dim typParam As cls_Param = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_TreeList, False)
                         .ReferenceTypeID = typParam.ID
                         dtrRow = Nothing
                     End With
@@ -65,7 +65,7 @@ Public Class clsPOSTreeList
                         typPOSTreeList.Description = dtrRow.Item("Description").ToString
                         ' The lookup does not depend on the row and yields the same ID on every
                         ' pass.
-                        Dim typParam As clsParam = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.WithValue, ePOSAttributeReference.POS_TreeList, False)
+                        Dim typParam As cls_Param = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_TreeList, False)
                         typPOSTreeList.ReferenceTypeId = typParam.ID
 
                         typPOSTreeLists.Add(typPOSTreeList)
@@ -130,7 +130,7 @@ Public Class clsPOSTreeList
             ' ID. Another insert on the connection before this line would change the value read.
             typPOSTreeList.ID = typConnection.dbcConnector.Identity
 
-            Dim typParam As clsParam = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.WithValue, ePOSAttributeReference.POS_TreeList, False)
+            Dim typParam As cls_Param = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_TreeList, False)
             typPOSTreeList.ReferenceTypeId = typParam.ID
 
             ' Attribute and binding inserts share the transaction, but their results are not

@@ -21,7 +21,7 @@ Public Class clsPackage
      ' On error or when no row is found, the new empty package is returned; callers test ID > 0
      ' to tell the difference.
      Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-       Case DBConnector.TrueFalseErrorType.ErrorOccurred
+       Case DBConnector.TrueFalseErrorType.Error
          typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
        Case DBConnector.TrueFalseErrorType.False
          ' lRow must be a valid row index of the first table.

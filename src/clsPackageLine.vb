@@ -145,7 +145,7 @@ Public Class clsPackageLine
 
                     '20130904 - Adjustments for the package. This is before the package is despatched. Once it is despatched, the adjustments should be done directly.
                     '20130831 - Adjustments for the package. This is before the package is despatched. Once it is despatched, the adjustments should be done directly.
-                    If typPackage.IsDespatched = DBConnector.YesNoType.NoValue Then
+                    If typPackage.IsDespatched = DBConnector.YesNoType.No Then
                         '20131002 - Added check for new/unknown package.
                         If ._BinLocationID <> typPackage.BinLocationID OrElse Convert.ToDouble(._OrigPalletLineQuantity) <> .Quantity Then
                             bReturn = TransferStock(typPackage.PackageLines.Item(iPalletLine), typPackage, typConnection, dteAdjustmentDate, False)
@@ -180,7 +180,7 @@ Public Class clsPackageLine
                     '20130930 - Set the child package as a childpackage.
                     If .ChildPackageID > 0 Then
                         ' Marks the nested package so it is known to sit inside another package.
-                        strSQL = "UPDATE WMS_Package SET IsChildPackage = " & DBConnector.YesNoType.YesValue & " WHERE ID = " & .ChildPackageID
+                        strSQL = "UPDATE WMS_Package SET IsChildPackage = " & DBConnector.YesNoType.Yes & " WHERE ID = " & .ChildPackageID
                         bReturn = typConnection.dbcConnector.ExecTransaction(strSQL)
                         If Not bReturn Then Exit For
                     End If
@@ -548,9 +548,9 @@ Public Class clsPackageLine
             ' Only a non-empty result is read. Empty results and errors both return an empty list,
             ' but errors are reported.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCustomers)
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     dtvCustomers = New DataView(dsCustomers.Tables(0))
                     For iRow As Integer = 0 To dtvCustomers.Count - 1
                         lstPackageLines.Add(Populate_WMS_PackageLine(dtvCustomers, typConnection, iRow))
@@ -574,7 +574,7 @@ Public Class clsPackageLine
             Dim dsCustomers As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCustomers)
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 ' Empty results fall through here too and simply add nothing.
                 Case Else
@@ -608,7 +608,7 @@ Public Class clsPackageLine
 
             ' On a query error the view keeps no table, and Populate reports it and returns an
             ' empty line.
-            If typConnection.dbcConnector.DatasetIsEmpty(dsPackage) <> DBConnector.TrueFalseErrorType.ErrorValue Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsPackage) <> DBConnector.TrueFalseErrorType.Error Then
                 dtvPackage = New DataView(dsPackage.Tables(0))
             End If
 

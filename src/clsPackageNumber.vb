@@ -42,7 +42,7 @@ Public Class clsPackageNumber
             ' reporting anything.
             truefaTrueFalseErrorType = connector.DatasetIsEmpty(dtsDataset)
             Select Case truefaTrueFalseErrorType
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow must be a valid row index. Callers here always pass or default to 0, so
                     ' only the first row is read.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -62,7 +62,7 @@ Public Class clsPackageNumber
                         wmspackagenumberobjResult.PackageID = .Item("PackageID")
                         wmspackagenumberobjResult.PrefixID = .Item("PrefixID")
                     End With
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     handler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, connector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
 
@@ -559,12 +559,12 @@ Public Class clsPackageNumber
             ' error raised and must check its ID.
             Dim checkPackageNumberDS As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsPackageNumber)
             Select Case checkPackageNumberDS
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     'Process the results
 
                     GetNextAvailablePackageNumber = Populate_WMS_PackageNumber(dtsPackageNumber, typConnection)
 
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
 
@@ -613,7 +613,7 @@ Public Class clsPackageNumber
                 strSQL &= " ) "
                 strSQL &= " Select Id from @mytable"
                 dtsPackageNumber = typConnection.dbcConnector.GetDataSet(strSQL)
-                If typConnection.dbcConnector.DatasetIsEmpty(dtsPackageNumber) = DBConnector.TrueFalseErrorType.Success Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dtsPackageNumber) = DBConnector.TrueFalseErrorType.False Then
                     ' If no available number matched, nothing was updated and lPackNumID stays 0,
                     ' so the follow-up select asks for ID 0.
                     lPackNumID = CType(dtsPackageNumber.Tables(0).Rows(0).Item(0), Long)
@@ -628,10 +628,10 @@ Public Class clsPackageNumber
             dtsPackageNumber = typConnection.dbcConnector.GetDataSet(strSQL)
             Dim checkPackageNumberDS As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsPackageNumber)
             Select Case checkPackageNumberDS
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     'Process the results
                     GetNextAvailablePackageNumberByPackType = Populate_WMS_PackageNumber(dtsPackageNumber, typConnection)
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
         Catch Exc As Exception
@@ -717,8 +717,8 @@ Public Class clsPackageNumber
             Dim lstPalletNumbers As List(Of Long)
             Dim typProdAltUOM As New cls_ProdAltUOM
             Dim lAltUOMType As Long = typConnection.prmParameters.GetParamID("UOM_TYPE", ManPar.SearchParam_Types.ID,
-                                                                        1, ManPar.SearchParam_SortByTypes.LineNumber)
-            Dim lAlternativeUOM As Long = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManPar.SearchParam_Types.ID, lAltUOMType, ManPar.SearchParam_SortByTypes.LineNumber)
+                                                                        1, ManPar.SearchParam_SortByTypes.ID)
+            Dim lAlternativeUOM As Long = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManPar.SearchParam_Types.ID, lAltUOMType, ManPar.SearchParam_SortByTypes.ID)
             Dim decPalletQty As Decimal
             If lAlternativeUOM > 0 Then typProdAltUOM = clsProdAltUOM.GetProdAltUOM(typConnection, lPrincipalID, lProductID, lAlternativeUOM)
             If typProdAltUOM.ConversionQty > 0 Then
@@ -814,7 +814,7 @@ Public Class clsPackageNumber
             ' without a prefix also qualify. If the default lookup also gives 0, the list holds 0
             ' twice, which IN accepts.
             If lPackageNumberPrefix = 0 Then
-                lPackageNumberPrefix = typConnection.prmParameters.GetParamID("PACKAGE_NUM_PREFIX", ManPar.SearchParam_Types.Code, 0, ManPar.SearchParam_SortByTypes.LineNumber)
+                lPackageNumberPrefix = typConnection.prmParameters.GetParamID("PACKAGE_NUM_PREFIX", ManPar.SearchParam_Types.Code, 0, ManPar.SearchParam_SortByTypes.ID)
                 lstPrefix.Add(lPackageNumberPrefix)
                 lstPrefix.Add(0)
             End If
@@ -835,12 +835,12 @@ Public Class clsPackageNumber
             End If
             dtsResults = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     'Process results
                     For i As Integer = 0 To dtsResults.Tables(0).Rows.Count - 1
                         lstPalletNumbers.Add(dtsResults.Tables(0).Rows(i)("ID"))
                     Next
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     'Error in data set
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
@@ -873,10 +873,10 @@ Public Class clsPackageNumber
             'Get the DataSet
             dtsResults = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     'Process results
                     Return dtsResults.Tables(0).Rows(0)("Available")
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     'Error in data set
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
@@ -936,14 +936,14 @@ Public Class clsPackageNumber
             dtsData = chlHandler.DatabaseObject.GetDataSet(strSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.NoneFound
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
                     ' Two rows mean the code is not unique, so nothing is returned to the search
                     ' box.
                     If dtsData.Tables(0).Rows.Count > 1 Then Return False

@@ -195,7 +195,7 @@ Public Class clsPackagePrint
             If clsPrinting.GetPrintingData(sFormatName, dtsPrintData, sPrintingFormat, hstImages, typConnection, hsToken, 0) = False Then Return Nothing
             ' Anything other than FalseValue means the data is not usable, so an error result is
             ' treated the same as an empty dataset.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsPrintData) <> TrueFalseErrorType.FalseValue Then Return Nothing
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsPrintData) <> TrueFalseErrorType.False Then Return Nothing
 
             Return dtsPrintData
         Catch exError As Exception

@@ -22,7 +22,7 @@ Public Class clsPalletLoad
             ' An empty dataset returns a new object with ID 0, which CancelPalletLoad treats as
             ' not found. lRow must be an existing row.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     dtrDatarow = dtsDataset.Tables(0).Rows(lRow)
@@ -316,7 +316,7 @@ Public Class clsPalletLoad
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
                     Case TrueFalseErrorType.False
                         decQtyOrd = CDec(ds.Tables(0).Rows(0)("QtyOrdered"))
-                    Case TrueFalseErrorType.ErrorOccured
+                    Case TrueFalseErrorType.Error
                         Return False
                 End Select
 
@@ -328,7 +328,7 @@ Public Class clsPalletLoad
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
                     Case TrueFalseErrorType.False
                         decQtyShipped += gcmlFunction.GetValue(ds.Tables(0).Rows(0)("QtyShipped").ToString, 6)
-                    Case TrueFalseErrorType.ErrorOccured
+                    Case TrueFalseErrorType.Error
                         Return False
 
                 End Select
@@ -469,7 +469,7 @@ Public Class clsPalletLoad
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFinancialStatuses)
                         Case TrueFalseErrorType.False
                             lFinancialStatusID = dtsFinancialStatuses.Tables(0).Rows(0)("FinancialStatusID")
-                        Case TrueFalseErrorType.ErrorOccured
+                        Case TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             bResult = False
                             Exit For
@@ -523,7 +523,7 @@ Public Class clsPalletLoad
 
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     typConnection.dbcConnector.ClearErrorException()
                     Return True
@@ -850,7 +850,7 @@ Public Class clsPalletLoad
             End If
 
             ' Any result other than False, whether a lock or an error, blocks the cancel.
-            If clsRecordLock.CheckLock(Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Name_, 185, ManageParameters.SearchParam_SortByTypes.Value)), lPalletLoadID, False, typConnection, strCriteria, "", 0) <> TrueFalseErrorType.False Then
+            If clsRecordLock.CheckLock(CLng(Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, 185, ManageParameters.SearchParam_SortByTypes.Value))), lPalletLoadID, False, typConnection, strCriteria, "", 0) <> TrueFalseErrorType.False Then
                 typConnection.chlHandler.MLMsg_Handler("clsPalletLoad_7", MsgBoxStyle.Exclamation)
                 Return False
             End If

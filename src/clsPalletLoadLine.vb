@@ -295,7 +295,7 @@ Public Class clsPalletLoadLine
             ' Only an error leaves dtvLines as a view with no table, which makes Populate log
             ' the connector's last error. An empty result still produces a view and returns a
             ' default object.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) <> DBConnector.TrueFalseErrorType.ErrorHasOccured Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) <> DBConnector.TrueFalseErrorType.Error Then
                 dtvLines = New DataView(dtsTemp.Tables(0))
             End If
 
@@ -356,7 +356,7 @@ Public Class clsPalletLoadLine
             Dim dtsTemp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim iReply As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
 
-            If Not iReply = DBConnector.TrueFalseErrorType.ErrorHasOccured Then
+            If Not iReply = DBConnector.TrueFalseErrorType.Error Then
                 Return New DataView(dtsTemp.Tables(0))
             Else
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)

@@ -24,7 +24,7 @@ Public Class clsPalletLoadPrint
     Private _typPalletLoad As cls_WMS_PalletLoad
     Private _dtvPalletLines As DataView
     Private _typDebtor As cls_Debtor
-    Private _typDespUser As cls_User
+    Private _typDespUser As ICS_Security.cls_User
 
     'Print Formats
     Private _hstImages As New Hashtable
@@ -123,7 +123,7 @@ Public Class clsPalletLoadPrint
         Try
             _typPalletLoad = typPalletLoad
             _typDebtor = clsDebtor.GetDebtor(_typPalletLoad.CustomerID, typConnection)
-            _typDespUser = clsUser.GetUser(_typPalletLoad.EnteredByID)
+            _typDespUser = ICS_Security.clsUser.GetUser(_typPalletLoad.EnteredByID)
             _dtvPalletLines = clsPalletLoadLine.GetPalletLoadLinesView(_typPalletLoad.ID, typConnection)
 
             If _hstPrintFormats Is Nothing Or _lLastLanguageID <> sysInfo.CurrentLanguageID Then

@@ -12,7 +12,7 @@ Public Class clsPalletTracking
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <param name="iRow">The row from which data must be read</param>
     Public Shared Function Populate_WMS_PalletTracking(ByVal dtvLines As DataView,
-                                             ByVal typConnection As ICS.clsConnectionVars,
+                                             ByVal typConnection As clsConnectionVars,
                                              ByVal iRow As Integer) As cls_WMS_PalletTracking
         ' Never returns Nothing. A missing view or table reports the connector's last error. An
         ' iRow at or beyond Count returns the defaults silently, so an ID of 0 tells the caller
@@ -57,7 +57,7 @@ Public Class clsPalletTracking
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <returns>TRUE if succeded, FALSE otherwise</returns>
     Public Shared Function UpdateWMS_PalletTracking(ByVal typWMS_PalletTracking As cls_WMS_PalletTracking,
-                                              ByVal typConnection As ICS.clsConnectionVars) As Boolean
+                                              ByVal typConnection As clsConnectionVars) As Boolean
         ' Runs the update in its own transaction. Unlike the insert, the connector's stored error
         ' is left in place after being reported here.
         Dim blnOK As Boolean = False
@@ -95,7 +95,7 @@ Public Class clsPalletTracking
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <returns>TRUE if succeded, FALSE otherwise</returns>
     Public Shared Function InsertWMS_PalletTracking(ByVal typWMS_PalletTracking As cls_WMS_PalletTracking,
-                                              ByVal typConnection As ICS.clsConnectionVars) As Boolean
+                                              ByVal typConnection As clsConnectionVars) As Boolean
         Dim blnOK As Boolean = False
         Dim strSQL As String = ""
 
@@ -136,7 +136,7 @@ Public Class clsPalletTracking
     Public Shared Function SaveDocumentPalletTrackingRecords(ByVal eReferenceType As ePalletTrackingReferenceType,
                                                              ByVal lDocumentID As Long,
                                                              ByVal lstPalletTracking As List(Of cls_WMS_PalletTracking),
-                                                             ByVal typConnection As ICS.clsConnectionVars) As Boolean
+                                                             ByVal typConnection As clsConnectionVars) As Boolean
         ' Replaces every pallet record of one document with the list. It opens no transaction and
         ' never commits or rolls back. The delete and inserts run in whatever transaction the
         ' caller holds, and the caller decides from the result whether to commit.
@@ -186,7 +186,7 @@ Public Class clsPalletTracking
     ''' <param name="typWMS_PalletTracking">cls_WMS_PalletTracking structure containing data to be inserted in the table</param>
     ''' <param name="typConnection">Database connection and other user information</param>
     Public Shared Function GetSQL_Insert_WMS_PalletTracking(ByVal typWMS_PalletTracking As cls_WMS_PalletTracking,
-                                              ByVal typConnection As ICS.clsConnectionVars) As String
+                                              ByVal typConnection As clsConnectionVars) As String
         Dim strReturn As String = ""
 
         Try
@@ -232,7 +232,7 @@ Public Class clsPalletTracking
     ''' <param name="typWMS_PalletTracking">cls_WMS_PalletTracking structure containing data to be updated in the table</param>
     ''' <param name="typConnection">Database connection and other user information</param>
     Public Shared Function GetSQL_Update_WMS_PalletTracking(ByVal typWMS_PalletTracking As cls_WMS_PalletTracking,
-                                              ByVal typConnection As ICS.clsConnectionVars) As String
+                                              ByVal typConnection As clsConnectionVars) As String
         Dim strReturn As String = ""
 
         Try
@@ -268,7 +268,7 @@ Public Class clsPalletTracking
     ''' <param name="typWMS_PalletTracking">cls_WMS_PalletTracking structure containing data relating to the table to be deleted</param>
     ''' <param name="typConnection">Database connection and other user information</param>
     Public Shared Function GetSQL_Delete_WMS_PalletTracking(ByVal typWMS_PalletTracking As cls_WMS_PalletTracking,
-                                              ByVal typConnection As ICS.clsConnectionVars) As String
+                                              ByVal typConnection As clsConnectionVars) As String
         Dim strReturn As String = ""
 
         Try
@@ -292,7 +292,7 @@ Public Class clsPalletTracking
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <param name="sCondition">SQL string containing (optional) filter/ordering condition</param>
     ''' <returns>SQL string</returns>
-    Public Shared Function GetSQL_WMS_PalletTracking(ByVal typConnection As ICS.clsConnectionVars,
+    Public Shared Function GetSQL_WMS_PalletTracking(ByVal typConnection As clsConnectionVars,
                                             Optional ByVal sCondition As String = "") As String
         ' sCondition is appended verbatim after the FROM clause, so it must carry its own WHERE or
         ' ORDER BY keyword. An empty condition selects every row.

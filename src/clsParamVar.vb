@@ -8,6 +8,57 @@ Public Class clsParamVar
     End Class
 
     ''' <summary>
+    ''' Code of the Sundry row of the PURCHASE_ORDER_TYPE parameter.
+    ''' </summary>
+    Public Const cSundry As String = "SUNDRY"
+
+    ''' <summary>
+    ''' DocumentType of the rows in WMS_StockDistribution.
+    ''' </summary>
+    Public Enum eWMS_StockTransType
+        Purchase = 1
+        PurchaseReval = 2
+        ProductCost = 3
+        OtherIssue = 4
+        OtherReceipt = 5
+        SalesInvoice = 6
+        SalesReturn = 7
+        PurchaseCredit = 8
+        PurchaseInvoice = 10
+    End Enum
+
+    ''' <summary>
+    ''' The NumField1 of a CUSTOMER_ORDER_PHYSICAL_STATUS row, numbered as eCustOrdPhysicalStatus
+    ''' where the stage is the same (Created 1, PartiallyPicked 4, Picked 5, INTRANSIT 9).
+    ''' </summary>
+    Public Enum CustomerOrderPhysicalStatuses
+        Created = 1
+        PartiallyPicked = 4
+        Picked = 5
+        INTRANSIT = 9
+        COMPOSING = 20
+        CHECKING = 21
+        READYFORDESPATCH = 22
+    End Enum
+
+    ''' <summary>
+    ''' The NumField1 of a CUSTOMER_ORDER_FINANCIAL_STATUS row for an order in transit.
+    ''' </summary>
+    Public Enum CustomerOrderFinancialStatuses
+        INTRANSIT = 10
+    End Enum
+
+    ''' <summary>
+    ''' The NumField1 of a DEF_DISPLAY_IN_TREE row: how a product shows in a tree (as clsFormula
+    ''' reads it, 0 code, 1 description, 2 both).
+    ''' </summary>
+    Public Enum Products
+        Code = 0
+        Description = 1
+        CodeAndDescription = 2
+    End Enum
+
+    ''' <summary>
     ''' Keys are "DatabaseName:ParamName", so each database keeps its own copy of each parameter
     ''' group.
     ''' </summary>
@@ -99,7 +150,7 @@ Public Class clsParamVar
             ' A Nothing search value returns "" without touching the cache.
             If objSearchValue Is Nothing Then Exit Function
 
-            Dim dbc As DBConnector.Connector = typConnection.dbcConnector
+            Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
             Dim sCondition As String = ""
             Dim Params As DataTable
             Dim dvParams As DataView
@@ -146,7 +197,7 @@ Public Class clsParamVar
         GetValue = ""
         Try
 
-            Dim dbc As DBConnector.Connector = typConnection.dbcConnector
+            Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
 
             Dim Params As DataTable
             Dim dvParams As DataView
@@ -178,7 +229,7 @@ Public Class clsParamVar
             ' Nothing, when nothing matches, or when the value cannot be converted.
             If sSearchValue Is Nothing Then Exit Function
 
-            Dim dbc As DBConnector.Connector = typConnection.dbcConnector
+            Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
             Dim sCondition As String = ""
             Dim Params As DataTable
             Dim dvParams As DataView
@@ -218,7 +269,7 @@ Public Class clsParamVar
         GetNumericValueByRowFilter = 0
         Try
 
-            Dim dbc As DBConnector.Connector = typConnection.dbcConnector
+            Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
 
             Dim Params As DataTable
             Dim dvParams As DataView
@@ -366,7 +417,7 @@ Public Class clsParamVar
         GetDataset = Nothing
         Try
 
-            Dim dbc As DBConnector.Connector = typConnection.dbcConnector
+            Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
             Dim Params As DataTable
             Dim dvParams As DataView
 

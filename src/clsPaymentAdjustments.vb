@@ -24,9 +24,9 @@ Public Class clsPaymentAdjustments
             ' On an empty dataset or an error, a new, unfilled object is returned rather than
             ' Nothing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueF
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.FalseF
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow selects which row to read. Callers with many rows call this once per
                     ' row index.
                     rdrReader = dtsDataset.Tables(0).Rows(lRow)
@@ -43,7 +43,7 @@ Public Class clsPaymentAdjustments
                         typPaymentAdjustments._AdjustmentTypeDesc = rdrReader.Item("Description").ToString
                     End If
                     rdrReader = Nothing
-                Case DBConnector.TrueFalseErrorType.ErrorF
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -362,14 +362,14 @@ Public Class clsPaymentAdjustments
             sSQL = GetSQL_PaymentAdjustments(typConnection, sWhere)
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.TrueF
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.FalseF
+                Case DBConnector.TrueFalseErrorType.False
                     For lCount = 0 To dtsData.Tables(0).Rows.Count - 1
                         typPaymentAdjustment = Populate_PaymentAdjustments(dtsData, typConnection, lCount)
                         typPaymentAdjustments.Add(typPaymentAdjustment)
                     Next
-                Case DBConnector.TrueFalseErrorType.ErrorF
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
             typAdjustment = typPaymentAdjustments
@@ -427,7 +427,7 @@ Public Class clsPaymentAdjustments
             With typConnection.dbcConnector
                 Dim dtsData As DataSet = .GetDataSet(sSQL)
                 Select Case .DatasetIsEmpty(dtsData)
-                    Case DBConnector.TrueFalseErrorType.FalseF
+                    Case DBConnector.TrueFalseErrorType.False
                         Dim dtbTotals As DataTable = dtsData.Tables(0)
                         ' SUM over no rows gives NULL in all three columns. The outputs are then
                         ' left as the caller passed them, not set to zero.
@@ -437,9 +437,9 @@ Public Class clsPaymentAdjustments
                             decNormalAdj = dtbTotals.Rows(0)("NormalAdj")
                         End If
                         dtbTotals = Nothing
-                    Case DBConnector.TrueFalseErrorType.TrueF
+                    Case DBConnector.TrueFalseErrorType.True
 
-                    Case DBConnector.TrueFalseErrorType.ErrorF
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, .GetErrorException(), MsgBoxStyle.Critical)
                         Exit Sub
                 End Select
@@ -694,7 +694,7 @@ Public Class clsPaymentAdjustments
             dtsAdjustments = typConnection.dbcConnector.GetDataSet(sSQL)
             ' Only a query error falls back to the empty view. An empty result still binds the
             ' returned table, which keeps the columns of the SELECT.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsAdjustments) = DBConnector.TrueFalseErrorType.ErrorF Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsAdjustments) = DBConnector.TrueFalseErrorType.Error Then
                 grdGrid.DataSource = GetInitialisedDataview(typConnection)
             Else
                 gcmlFunction.SetDefault(dtsAdjustments, "")

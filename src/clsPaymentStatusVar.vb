@@ -15,6 +15,7 @@ Public Class clsPaymentStatusVar
            Partially_Paid = 2
            Paid = 3
            Cancelled = 4
+           Corrected = 5
        End Enum
 
 	''' <summary>
@@ -62,23 +63,23 @@ Public Class clsPaymentStatusVar
 			' match returns "".
 			If vwToLoop.Count = 1 Then
 				Select Case eReturnField
-					Case ManageParameters.ReturnTypes.c_Description : sReturn = vwToLoop(0)("Description").ToString
-					Case ManageParameters.ReturnTypes.c_ID : sReturn = vwToLoop(0)("ID").ToString
-					Case ManageParameters.ReturnTypes.c_NumField1 : sReturn = vwToLoop(0)("NumField1").ToString
-					Case ManageParameters.ReturnTypes.c_NumField2 : sReturn = vwToLoop(0)("NumField2").ToString
-					Case ManageParameters.ReturnTypes.c_NumField3 : sReturn = vwToLoop(0)("NumField3").ToString
-					Case ManageParameters.ReturnTypes.c_NumField4 : sReturn = vwToLoop(0)("NumField4").ToString
-					Case ManageParameters.ReturnTypes.c_NumField5 : sReturn = vwToLoop(0)("NumField5").ToString
-					Case ManageParameters.ReturnTypes.c_FlagField1 : sReturn = vwToLoop(0)("FlagField1").ToString
-					Case ManageParameters.ReturnTypes.c_FlagField2 : sReturn = vwToLoop(0)("FlagField2").ToString
-					Case ManageParameters.ReturnTypes.c_FlagField3 : sReturn = vwToLoop(0)("FlagField3").ToString
-					Case ManageParameters.ReturnTypes.c_FlagField4 : sReturn = vwToLoop(0)("FlagField4").ToString
-					Case ManageParameters.ReturnTypes.c_FlagField5 : sReturn = vwToLoop(0)("FlagField5").ToString
-					Case ManageParameters.ReturnTypes.c_TextField1 : sReturn = vwToLoop(0)("TextField1").ToString
-					Case ManageParameters.ReturnTypes.c_TextField2 : sReturn = vwToLoop(0)("TextField2").ToString
-					Case ManageParameters.ReturnTypes.c_TextField3 : sReturn = vwToLoop(0)("TextField3").ToString
-					Case ManageParameters.ReturnTypes.c_TextField4 : sReturn = vwToLoop(0)("TextField4").ToString
-					Case ManageParameters.ReturnTypes.c_TextField5 : sReturn = vwToLoop(0)("TextField5").ToString
+					Case ManageParameters.ReturnTypes.Description : sReturn = vwToLoop(0)("Description").ToString
+					Case ManageParameters.ReturnTypes.ID : sReturn = vwToLoop(0)("ID").ToString
+					Case ManageParameters.ReturnTypes.NumField1 : sReturn = vwToLoop(0)("NumField1").ToString
+					Case ManageParameters.ReturnTypes.NumField2 : sReturn = vwToLoop(0)("NumField2").ToString
+					Case ManageParameters.ReturnTypes.NumField3 : sReturn = vwToLoop(0)("NumField3").ToString
+					Case ManageParameters.ReturnTypes.NumField4 : sReturn = vwToLoop(0)("NumField4").ToString
+					Case ManageParameters.ReturnTypes.NumField5 : sReturn = vwToLoop(0)("NumField5").ToString
+					Case ManageParameters.ReturnTypes.FlagField1 : sReturn = vwToLoop(0)("FlagField1").ToString
+					Case ManageParameters.ReturnTypes.FlagField2 : sReturn = vwToLoop(0)("FlagField2").ToString
+					Case ManageParameters.ReturnTypes.FlagField3 : sReturn = vwToLoop(0)("FlagField3").ToString
+					Case ManageParameters.ReturnTypes.FlagField4 : sReturn = vwToLoop(0)("FlagField4").ToString
+					Case ManageParameters.ReturnTypes.FlagField5 : sReturn = vwToLoop(0)("FlagField5").ToString
+					Case ManageParameters.ReturnTypes.TextField1 : sReturn = vwToLoop(0)("TextField1").ToString
+					Case ManageParameters.ReturnTypes.TextField2 : sReturn = vwToLoop(0)("TextField2").ToString
+					Case ManageParameters.ReturnTypes.TextField3 : sReturn = vwToLoop(0)("TextField3").ToString
+					Case ManageParameters.ReturnTypes.TextField4 : sReturn = vwToLoop(0)("TextField4").ToString
+					Case ManageParameters.ReturnTypes.TextField5 : sReturn = vwToLoop(0)("TextField5").ToString
 				End Select
 			End If
 			vwToLoop = Nothing

@@ -29,7 +29,7 @@ Public Class clsPickJob : Implements iGetDetails
             ' On Empty or Error the new object is returned with no row values set. Callers test ID
             ' = 0 to detect this.
             Select Case _dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
 
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         typTemp.ID = CLng(.Item("ID"))
@@ -49,7 +49,7 @@ Public Class clsPickJob : Implements iGetDetails
                         ' OutstandingFlag is stored as an integer and mapped back onto YesNoType.
                         typTemp.OutstandingFlag = CType(CInt(.Item("OutstandingFlag")), YesNoType)
                     End With
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.Error
                     _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -393,9 +393,9 @@ Public Class clsPickJob : Implements iGetDetails
             Dim bResult As Boolean
             Dim clsPar As New clsMFGJobProcess(_typConnectionVars)
             Dim lngJobLockType As Long = CLng(_prmParam.GetParamID("RECORD_LOCK_TYPE",
-                                     SearchParam_Types.Sets,
+                                     SearchParam_Types.NumField1,
                                      clsMFGJobRecordLock.eMFGRecordLockTypes.eJob,
-                                     SearchParam_SortByTypes.DB_Value))
+                                     SearchParam_SortByTypes.ID))
 
             Dim typPickJob As cls_MFG_PickJob = GetMFG_PickJob(lPickJobID)
 
@@ -413,7 +413,7 @@ Public Class clsPickJob : Implements iGetDetails
             End If
 
             'Imposible to pick if record(s) are locked
-            If clsRecordLock.CheckLock(lngJobLockType, typPickJob.JobID, False, typConnection, sUserName, "", 0) <> TrueFalseErrorType.FalseValue Then
+            If clsRecordLock.CheckLock(lngJobLockType, typPickJob.JobID, False, typConnection, sUserName, "", 0) <> TrueFalseErrorType.False Then
                 _chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, sUserName)
                 Return False
             End If
@@ -550,11 +550,11 @@ Public Class clsPickJob : Implements iGetDetails
             End If
             'Imposible to reverse if record(s) are locked
             Dim lngLockType As Long = CLng(_prmParam.GetParamID("RECORD_LOCK_TYPE",
-                                                           SearchParam_Types.Sets,
+                                                           SearchParam_Types.NumField1,
                                                            clsMFGJobRecordLock.eMFGRecordLockTypes.eJob,
-                                                           SearchParam_SortByTypes.DB_Value))
+                                                           SearchParam_SortByTypes.ID))
             ' Any result other than FalseValue, including an error, is treated as locked.
-            If clsRecordLock.CheckLock(lngLockType, typPickJob.JobID, False, typConnection, sErrMsg, "", 0) <> TrueFalseErrorType.FalseValue Then
+            If clsRecordLock.CheckLock(lngLockType, typPickJob.JobID, False, typConnection, sErrMsg, "", 0) <> TrueFalseErrorType.False Then
                 _chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, sErrMsg)
                 Return False
             End If
@@ -570,10 +570,10 @@ Public Class clsPickJob : Implements iGetDetails
             dtsResult = _dbcConnector.GetDataSet(sSQL)
 
             Select Case _dbcConnector.DatasetIsEmpty(dtsResult)
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.Error
                     _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     'There is an active pick job for this MFG_Job
                     _chlHandler.MLMsg_Handler("clsPickJob_5", MsgBoxStyle.Exclamation)
                     Return False
@@ -628,10 +628,10 @@ Public Class clsPickJob : Implements iGetDetails
                     _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
 
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     'picked stock is used
                     Return True
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -661,9 +661,9 @@ Public Class clsPickJob : Implements iGetDetails
                     ' An error or exception counts as an active pick, so a failed check never
                     ' reports the job as free.
                     Return True
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     'active pick job
                     Return True
             End Select
@@ -711,9 +711,9 @@ Public Class clsPickJob : Implements iGetDetails
                 Case TrueFalseErrorType.Error
                     _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
 
                     ' More than one match returns False without filling the outputs, so an
                     ' ambiguous code never resolves to a pick.

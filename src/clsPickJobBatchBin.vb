@@ -228,10 +228,10 @@ Public Class clsPickJobBatchBin
             ' An empty result is returned after SetDefault, without the availability
             ' recalculation.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.Error_Has_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return ds
-                Case DBConnector.TrueFalseErrorType.True_
+                Case DBConnector.TrueFalseErrorType.True
                     gcmlFunction.SetDefault(ds, "")
                     Return ds
             End Select

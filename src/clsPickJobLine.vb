@@ -15,11 +15,11 @@ Public Class clsPickJobLine
             'check that dataset is not empty
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.TrueVal
+                Case TrueFalseErrorType.True
                     'return empty class
                     Exit Try
 
-                Case TrueFalseErrorType.FalseVal
+                Case TrueFalseErrorType.False
                     'dataset is populated
 
                 Case Else
@@ -391,7 +391,7 @@ Public Class clsPickJobLine
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
 
-                Case TrueFalseErrorType.TrueVal, TrueFalseErrorType.FalseVal
+                Case TrueFalseErrorType.True, TrueFalseErrorType.False
                     'reset lookups to default
                     gcmlFunction.SetDefault(dtsDataSet, "")
                     gcmlFunction.MakeDefault(dtsDataSet, "")
@@ -500,10 +500,10 @@ Public Class clsPickJobLine
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLines)
 
-                Case TrueFalseErrorType.TrueVal
+                Case TrueFalseErrorType.True
                     'Do Nothing
 
-                Case TrueFalseErrorType.FalseVal
+                Case TrueFalseErrorType.False
                     Dim iCntr2 As Integer
                     ' The batch/bin rows for the whole job are loaded once and then filtered for
                     ' each line by PickJobLineID.

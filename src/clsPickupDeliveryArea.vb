@@ -1,6 +1,6 @@
 Imports System.Reflection
 Imports CentralHandlerLibrary.Handler
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports AdvancedTextBox
 
 ''' <summary>
@@ -22,8 +22,8 @@ Public Class clsPickupDeliveryArea
 
          With typConnection
             Select Case .dbcConnector.DatasetIsEmpty(dstDataset)
-               Case TrueFalseErrorType.NoRecords
-               Case TrueFalseErrorType.NoError
+               Case TrueFalseErrorType.True
+               Case TrueFalseErrorType.False
                   With dstDataset.Tables(0).Rows(lRow)
                      Populate_PickupDeliveryArea.ID = .Item("ID")
                      Populate_PickupDeliveryArea.Code = .Item("Code").ToString
@@ -351,8 +351,8 @@ Public Class clsPickupDeliveryArea
          dstDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
          Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-            Case TrueFalseErrorType.NoRecords
-            Case TrueFalseErrorType.NoError
+            Case TrueFalseErrorType.True
+            Case TrueFalseErrorType.False
                GetPickupDeliveryArea = Populate_PickupDeliveryArea(dstDataset, typConnection)
             Case Else
                typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException())
@@ -484,7 +484,7 @@ Public Class clsPickupDeliveryArea
          Dim sSQL As String = ""
 
          sSQL = "SELECT ID FROM PickupDeliveryArea WHERE DepotID = " & lDepotID
-         sSQL += " AND DepotFlag = " & YesNoType.YesOption
+         sSQL += " AND DepotFlag = " & YesNoType.Yes
          sSQL += " AND ID <> " & lExceptID
 
          Dim dstDataset As DataSet
@@ -493,14 +493,14 @@ Public Class clsPickupDeliveryArea
 
          Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
             ' A data error returns True, so callers treat the depot as taken and do not save.
-            Case TrueFalseErrorType.Null
+            Case TrueFalseErrorType.Error
                typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException())
                Return True
-            Case TrueFalseErrorType.NoError
+            Case TrueFalseErrorType.False
                Return True  ' record found
             ' Any result not listed here falls out of the Select, and the function returns False.
             ' An exception also returns False.
-            Case TrueFalseErrorType.NoRecords
+            Case TrueFalseErrorType.True
                Return False ' data not found
          End Select
 
@@ -596,13 +596,13 @@ Public Class clsPickupDeliveryArea
          Dim sSQL As String = ""
          Dim dstDataset As DataSet
 
-         sSQL = GetSQL_PickupDeliveryArea(" WHERE DepotID = " & lDepotID & " AND   DepotFlag = " & YesNoType.YesOption, typConnection)
+         sSQL = GetSQL_PickupDeliveryArea(" WHERE DepotID = " & lDepotID & " AND   DepotFlag = " & YesNoType.Yes, typConnection)
 
          dstDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
          Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-            Case TrueFalseErrorType.NoRecords
-            Case TrueFalseErrorType.NoError
+            Case TrueFalseErrorType.True
+            Case TrueFalseErrorType.False
                GetDepotArea = Populate_PickupDeliveryArea(dstDataset, typConnection)
             Case Else
                typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException())
@@ -631,10 +631,10 @@ Public Class clsPickupDeliveryArea
          dstDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
          Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-            Case TrueFalseErrorType.Null
+            Case TrueFalseErrorType.Error
                typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException())
                Return False
-            Case TrueFalseErrorType.NoRecords
+            Case TrueFalseErrorType.True
                Return False ' data not found
             ' Any result other than Null or NoRecords is counted as found.
             Case Else

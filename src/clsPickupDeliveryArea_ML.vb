@@ -179,13 +179,13 @@ Public Class clsPickupDeliveryArea_ML
             dtsTable = typConnection.dbcConnector.GetDataSet(sSQL)
             ' DatasetIsEmpty has three outcomes. No means rows were found.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTable)
-                Case YesNoType.SQLError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name,
                                                          typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case YesNoType.No
+                Case DBConnector.YesNoType.No
                     Return True
-                Case YesNoType.Yes
+                Case DBConnector.YesNoType.Yes
                     Return False
             End Select
         Catch ex As Exception

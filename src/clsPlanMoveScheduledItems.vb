@@ -32,12 +32,12 @@ Public Class clsPlanMoveScheduledItems
             dtsBatches = typConnection.dbcConnector.GetDataSet(sFilter)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBatches)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Function
                 ' With no plans, the length comes from the shift record. GetShiftWorkHours gives
                 ' hours, converted here to minutes to match the column values used below.
-                Case DBConnector.TrueFalseErrorType.TrueCondition
+                Case DBConnector.TrueFalseErrorType.True
                     typShift = New cls_Shift
                     typShift = clsShift.GetShift(lShiftID, typConnection)
                     decShiftHours = clsShift.GetShiftWorkHours(typShift, typConnection) * 60
@@ -161,10 +161,10 @@ Public Class clsPlanMoveScheduledItems
         ''' </summary>
         Private Sub InitClass(ByVal typConnection As clsConnectionVars)
             Try
-                _lMasterBatch_RecLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Enumeration_ID, eLockType.FML_MasterBatch, ManageParameters.SearchParam_SortByTypes.ID)
-                _lBatchCard_RecLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Enumeration_ID, eLockType.FML_BatchCard, ManageParameters.SearchParam_SortByTypes.ID)
-                _lWorkCentreBusyScheduling_RecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eLockType.WorkCentreBusyScheduling, ManageParameters.ReturnTypes.Text, False)
-                _lWorkCentreEdit_RecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eLockType.WorkCentreEdit, ManageParameters.ReturnTypes.Text, False)
+                _lMasterBatch_RecLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, eLockType.FML_MasterBatch, ManageParameters.SearchParam_SortByTypes.ID)
+                _lBatchCard_RecLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, eLockType.FML_BatchCard, ManageParameters.SearchParam_SortByTypes.ID)
+                _lWorkCentreBusyScheduling_RecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eLockType.WorkCentreBusyScheduling, ManageParameters.ReturnTypes.NumField1, False)
+                _lWorkCentreEdit_RecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eLockType.WorkCentreEdit, ManageParameters.ReturnTypes.NumField1, False)
 
                 ' No master ID list can produce this value, so the first LoadAllMasterPlans call
                 ' always loads.
@@ -1019,12 +1019,12 @@ Public Class clsPlanMoveScheduledItems
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBCPHD)
                         ' On a query error the cache key and plan list stay as they were, so the
                         ' next call retries.
-                        Case DBConnector.TrueFalseErrorType.ErrorOccured
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             Exit Try
-                        Case DBConnector.TrueFalseErrorType.TrueCondition
+                        Case DBConnector.TrueFalseErrorType.True
 
-                        Case DBConnector.TrueFalseErrorType.FalseCondition
+                        Case DBConnector.TrueFalseErrorType.False
 
                     End Select
 
@@ -2287,14 +2287,14 @@ Public Class clsPlanMoveScheduledItems
 
                     dtsBatchesToMove = typConnection.dbcConnector.GetDataSet(sSQL)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBatchesToMove)
-                        Case DBConnector.TrueFalseErrorType.ErrorOccured
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             Exit Function
                         ' No rows means there is nothing to move, and the call returns False.
-                        Case DBConnector.TrueFalseErrorType.TrueCondition
+                        Case DBConnector.TrueFalseErrorType.True
                             Exit Function
 
-                        Case DBConnector.TrueFalseErrorType.FalseCondition
+                        Case DBConnector.TrueFalseErrorType.False
 
                     End Select
 
@@ -2327,13 +2327,13 @@ Public Class clsPlanMoveScheduledItems
 
                     dtsBatchesToMove = typConnection.dbcConnector.GetDataSet(sSQL)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBatchesToMove)
-                        Case DBConnector.TrueFalseErrorType.ErrorOccured
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             Exit Function
-                        Case DBConnector.TrueFalseErrorType.TrueCondition
+                        Case DBConnector.TrueFalseErrorType.True
                             Exit Function
 
-                        Case DBConnector.TrueFalseErrorType.FalseCondition
+                        Case DBConnector.TrueFalseErrorType.False
                             _sdBuffer_BatchCard.Clear()
 
                             For iRowIndex As Integer = 0 To dtsBatchesToMove.Tables(0).Rows.Count - 1
@@ -2453,7 +2453,7 @@ Public Class clsPlanMoveScheduledItems
                         'Verify whether Work Centre and Shift are available to move onto
                         Dim sUnAvailableDetail As String = ""
                         Dim lUnAvailableInt As Long = 0
-                        If clsUnavailableDates.IsShiftAvailable(dteStartDate, 0, Me._lToWorkCentreID, Me._lToShiftID, typConnection, e_UnavailableDateType.sysViewUnAvailableShifts, sUnAvailableDetail, "") = False Then
+                        If clsUnavailableDates.IsShiftAvailable(dteStartDate, 0, Me._lToWorkCentreID, Me._lToShiftID, typConnection, e_UnavailableDateType.FML, sUnAvailableDetail, "") = False Then
                             typConnection.chlHandler.MLMsg_Handler("clsPlanMoveScheduledItems_5", MsgBoxStyle.Exclamation, dtCurrentShift.Name, sUnAvailableDetail)
                             Exit Function
                         End If
@@ -2774,12 +2774,12 @@ Public Class clsPlanMoveScheduledItems
 
                     dtsBatchesToMove = typConnection.dbcConnector.GetDataSet(sSelect & sFilter)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBatchesToMove)
-                        Case DBConnector.TrueFalseErrorType.ErrorOccured
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             Exit Function
-                        Case DBConnector.TrueFalseErrorType.TrueCondition
+                        Case DBConnector.TrueFalseErrorType.True
                             OverLoadShiftCheck = True
-                        Case DBConnector.TrueFalseErrorType.FalseCondition
+                        Case DBConnector.TrueFalseErrorType.False
 
                     End Select
 
@@ -2800,12 +2800,12 @@ Public Class clsPlanMoveScheduledItems
 
                         dtsBatchesToMove = typConnection.dbcConnector.GetDataSet(sSelect & sFilter)
                         Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBatchesToMove)
-                            Case DBConnector.TrueFalseErrorType.ErrorOccured
+                            Case DBConnector.TrueFalseErrorType.Error
                                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                                 Exit Function
-                            Case DBConnector.TrueFalseErrorType.TrueCondition
+                            Case DBConnector.TrueFalseErrorType.True
                                 OverLoadShiftCheck = True
-                            Case DBConnector.TrueFalseErrorType.FalseCondition
+                            Case DBConnector.TrueFalseErrorType.False
 
                         End Select
 

@@ -674,11 +674,11 @@ Public Class clsPlanningCommon
             strSQL = " SELECT ScheduledDate FROM [FML_BatchCard] WHERE ID = " & typBatchCard.ID
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DataMatrix.eDatasetState.Error
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
-                Case DataMatrix.eDatasetState.WithData
+                Case TrueFalseErrorType.False
                     dtmReturn = dtsData.Tables(0).Rows(0).Item(0)
             End Select
 
@@ -700,11 +700,11 @@ Public Class clsPlanningCommon
             strSQL = " SELECT ScheduleStartDate FROM [FML_MasterBatch] WHERE ID = " & typMasterBatch.ID
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DataMatrix.eDatasetState.Error
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
-                Case DataMatrix.eDatasetState.WithData
+                Case TrueFalseErrorType.False
                     dtmReturn = dtsData.Tables(0).Rows(0).Item(0)
             End Select
 

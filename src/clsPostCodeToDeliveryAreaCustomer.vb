@@ -17,7 +17,7 @@ Public Class clsPostCodeToDeliveryAreaCustomer
             ' An empty dataset (Is_True) falls through both cases. The result is then a blank
             ' object with ID 0, which callers can test for.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Is_False
+                Case DBConnector.TrueFalseErrorType.False
                     ' iRow must be a valid row index. An out-of-range index throws, and the catch
                     ' returns the blank object after logging.
                     With dtsDataset.Tables(0).Rows(iRow)
@@ -42,7 +42,7 @@ Public Class clsPostCodeToDeliveryAreaCustomer
                         If Not (IsDBNull(.Item("AreaDescription"))) Then typPostCodeToDeliveryAreaCustomer._AreaDescription = .Item("AreaDescription")
                     End With
 
-                Case DBConnector.TrueFalseErrorType.Is_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
 

@@ -408,7 +408,7 @@ Public Class clsPostcode
                 If .StateID <> 0 Then
                     ' Default a State based on the StateID
                     .State = clsParamVar.GetValue _
-                        (typConnection, "STATE", ManageParameters.ReturnTypes.text, .StateID, ManageParameters.ReturnTypes.id, False, False)
+                        (typConnection, "STATE", ManageParameters.ReturnTypes.ID, .StateID, ManageParameters.ReturnTypes.id, False, False)
                 End If
                 If .State = "" Then
                     typConnection.chlHandler.Err_Handler _
@@ -816,7 +816,7 @@ Public Class clsSuburbPostcode
                 sPostcodeSQL &= " ) As [Postcode] "
                 sPostcodeSQL &= " WHERE "
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.Name
+                    Case AdvancedTextBox.eSearchField.Description
                         sPostcodeSQL &= " [Suburb] = " & chlHandler.DatabaseObject.Str2SQL(sSuburb)
                         ' In a Suburb search the Postcode narrows the match only when it is
                         ' numeric, and other text is ignored.

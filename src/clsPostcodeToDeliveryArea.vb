@@ -14,9 +14,9 @@ Public Class clsPostcodeToDeliveryArea
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 ' ErrorFlag is reported. An empty dataset (TrueFlag) falls through and a blank
                 ' object is returned.
-                Case DBConnector.TrueFalseErrorType.ErrorFlag
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FalseFlag
+                Case DBConnector.TrueFalseErrorType.False
                     Dim drwSource As DataRow
                     ' lRow must be below the row count. Otherwise the exception is caught and a
                     ' blank object is returned.
@@ -180,9 +180,9 @@ Public Class clsPostcodeToDeliveryArea
 
             ' Check Dataset is empty or not
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.ErrorFlag
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FalseFlag                    'found
+                Case DBConnector.TrueFalseErrorType.False                    'found
 
                     ' Column 0 is PDA.ID; the match is used only when it is positive.
                     If ds.Tables(0).Rows(0)(0) > 0 Then
@@ -201,9 +201,9 @@ Public Class clsPostcodeToDeliveryArea
                 ' Only reached when the exact suburb/postcode query returns nothing. Commas are
                 ' normalised on both sides, e.g. "A , B" and "A, B" both compare as "A,B". This
                 ' branch applies no Active filter and no customer override.
-                Case DBConnector.TrueFalseErrorType.TrueFlag 'not found -- try matching with the Suburb's commas normalised
+                Case DBConnector.TrueFalseErrorType.True 'not found -- try matching with the Suburb's commas normalised
                     '' This is sketchy as we could find more than one.
-                    typPostCodeToDeliveryArea = GetPostCodeToDeliveryArea(sCondition:=" WHERE REPLACE(REPLACE(Suburb,', ',','),' ,',',') = " & typConnection.dbcConnector.Str2SQL(sSuburb).Replace(", ", ",").Replace(" ,", ",") & " AND PostCode = " & typConnection.dbcConnector.Str2SQL(sPostCode), typConnection:=typConnection)
+                    typPostCodeToDeliveryArea = GetPostCodeToDeliveryArea(sSearchClause:=" WHERE REPLACE(REPLACE(Suburb,', ',','),' ,',',') = " & typConnection.dbcConnector.Str2SQL(sSuburb).Replace(", ", ",").Replace(" ,", ",") & " AND PostCode = " & typConnection.dbcConnector.Str2SQL(sPostCode), typConnection:=typConnection)
                     If typPostCodeToDeliveryArea.PickupDeliveryAreaID > 0 Then
                         ' sSuburb is ByRef, so the caller gets back the stored spelling; it is
                         ' rewritten only when the match has an area ID above 0.
@@ -334,9 +334,9 @@ Public Class clsPostcodeToDeliveryArea
                 " AND ID <> " & lExceptID, typConnection:=typConnection)
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.ErrorFlag
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.TrueFlag
+                Case DBConnector.TrueFalseErrorType.True
                     IsExistingPostCodeToDeliveryArea = False
             End Select
         Catch ex As Exception

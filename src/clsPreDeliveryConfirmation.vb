@@ -5,12 +5,12 @@ Public Class clsPreDeliveryConfirmation
     ''' process. Nothing in this class resets them, so a changed client preference is not picked up
     ''' while they hold a value.
     ''' </summary>
-    Private Shared _ynCopyInstructions As DBConnector.YesNoType = DBConnector.YesNoType.NotSet
+    Private Shared _ynCopyInstructions As DBConnector.YesNoType = DBConnector.YesNoType.No
     ''' <summary>
     ''' This flag is only ever set to Yes here. When the preference is not Yes it stays NotSet, and
     ''' the preference is read again on the next call.
     ''' </summary>
-    Private Shared _ynCopyPreDelLines As DBConnector.YesNoType = DBConnector.YesNoType.NotSet
+    Private Shared _ynCopyPreDelLines As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     ''' <summary>
     ''' These numbers are mapped to and from PREDELIVERY_CONFIRM_RESULT parameter records: through
@@ -56,13 +56,13 @@ Public Class clsPreDeliveryConfirmation
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.Error_Condition
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.True_Condition
+                Case DBConnector.TrueFalseErrorType.True
                     'do nothing
 
-                Case DBConnector.TrueFalseErrorType.False_Condition
+                Case DBConnector.TrueFalseErrorType.False
                     'populate record
                     drwCurrentRow = dtsDataset.Tables(0).Rows(lRow)
                     With drwCurrentRow
@@ -157,7 +157,7 @@ Public Class clsPreDeliveryConfirmation
             Dim sSQL As String = ""
             Dim sPreDeliver As String = ""
 
-            If _ynCopyInstructions = DBConnector.YesNoType.NotSet Then
+            If _ynCopyInstructions = DBConnector.YesNoType.No Then
                 If clsClientPreferences.GetClientPrefDefaultID("COPY_PREDEL_INSTRUCTIONS", typConnection) = clsYesNoVar.Yes(typConnection) Then
                     _ynCopyInstructions = DBConnector.YesNoType.Yes
                 Else
@@ -165,7 +165,7 @@ Public Class clsPreDeliveryConfirmation
                 End If
             End If
 
-            If _ynCopyPreDelLines = DBConnector.YesNoType.NotSet Then
+            If _ynCopyPreDelLines = DBConnector.YesNoType.No Then
                 If clsClientPreferences.GetClientPrefDefaultID("COPY_PRE_DELIVERY_LINES", typConnection) = clsYesNoVar.Yes(typConnection) Then
                     _ynCopyPreDelLines = DBConnector.YesNoType.Yes
                 End If
@@ -303,7 +303,7 @@ Public Class clsPreDeliveryConfirmation
 
             If rwMsg <> "" Then
                 ' got some, check that the manifest is not locked, then advise user
-                If clsRecordLock.CheckLock(clsRecordLock.Populate(clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 7, ManageParameters.ReturnTypes.ID, False), typTMS_PreDeliveryConfirmation.ManifestID, typConnection, ""), False, typConnection, sRecLockUser, "", False, False, 0) <> DBConnector.TrueFalseErrorType.False_Condition Then
+                If clsRecordLock.CheckLock(clsRecordLock.Populate(clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 7, ManageParameters.ReturnTypes.ID, False), typTMS_PreDeliveryConfirmation.ManifestID, typConnection, ""), False, typConnection, sRecLockUser, "", False, False, 0) <> DBConnector.TrueFalseErrorType.False Then
                     typConnection.chlHandler.MLMsg_Handler("clsPreDeliveryConfirmation_3", MsgBoxStyle.Exclamation, New String() {typTMS_PreDeliveryConfirmation._ManifestNumber, sRecLockUser})
                     Return False
                 End If
@@ -398,7 +398,7 @@ Public Class clsPreDeliveryConfirmation
 
                         ' For a locked consignment the user is told and its date change is left
                         ' out. The other changes still commit.
-                        If clsRecordLock.CheckLock(lCnsRecLockType, typLine._ConsignmentID, True, typConnection, sRecLockMsg, sLockedBy, 0) <> DBConnector.TrueFalseErrorType.False_Condition Then
+                        If clsRecordLock.CheckLock(lCnsRecLockType, typLine._ConsignmentID, True, typConnection, sRecLockMsg, sLockedBy, 0) <> DBConnector.TrueFalseErrorType.False Then
                             typConnection.chlHandler.MLMsg_Handler("clsTMS_Manifest_2", MsgBoxStyle.Exclamation, New String() {sLockedBy, sRecLockMsg})
                         Else
                             Select Case typLine._eDocumentType
@@ -421,7 +421,7 @@ Public Class clsPreDeliveryConfirmation
 
                     ' Update the dates against the Order record
                     If typLine._eDocumentType = enumDocumentType.CustomerOrder Then
-                        If clsRecordLock.CheckLock(lOrdRecLockType, typLine.ReferenceTableID, True, typConnection, sRecLockMsg, sLockedBy, 0) <> DBConnector.TrueFalseErrorType.False_Condition Then
+                        If clsRecordLock.CheckLock(lOrdRecLockType, typLine.ReferenceTableID, True, typConnection, sRecLockMsg, sLockedBy, 0) <> DBConnector.TrueFalseErrorType.False Then
                             typConnection.chlHandler.MLMsg_Handler("clsTMS_Manifest_3", MsgBoxStyle.Exclamation, New String() {sLockedBy, sRecLockMsg})
 
                         Else
@@ -810,13 +810,13 @@ Public Class clsPreDeliveryConfirmation
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
 
-                Case DBConnector.TrueFalseErrorType.Error_Condition
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.True_Condition
+                Case DBConnector.TrueFalseErrorType.True
                     bReturnValue = True
 
-                Case DBConnector.TrueFalseErrorType.False_Condition
+                Case DBConnector.TrueFalseErrorType.False
                     bReturnValue = True
                     ' sOrders is reset only in this branch. An empty result or an error leaves the
                     ' caller's text unchanged.
@@ -934,13 +934,13 @@ Public Class clsPreDeliveryConfirmation
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
 
-                Case DBConnector.TrueFalseErrorType.Error_Condition
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.True_Condition
+                Case DBConnector.TrueFalseErrorType.True
                     bReturnValue = True
 
-                Case DBConnector.TrueFalseErrorType.False_Condition
+                Case DBConnector.TrueFalseErrorType.False
                     bReturnValue = True
                     sDocuments = ""
 

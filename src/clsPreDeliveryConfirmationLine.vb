@@ -101,9 +101,9 @@ Public Class clsPreDeliveryConfirmationLine
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorType
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     ' iRow must be below the row count. An out-of-range index throws, is
                     ' reported by the Catch, and returns the default object.
                     With dtsDataset.Tables(0).Rows(iRow)
@@ -421,7 +421,7 @@ Public Class clsPreDeliveryConfirmationLine
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     GetPreDeliveryAttempts = CInt(dtsDataset.Tables(0).Rows(0).Item("AttemptNumber"))
                     ' A null ConfirmedDeliveryDate makes CDate throw after the attempt number
                     ' is set. The handler reports it, and the attempt number is still

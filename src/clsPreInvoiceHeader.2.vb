@@ -29,7 +29,7 @@ Public Class cls_FMS_PreInvoiceHeader
 	''' <summary>
 	''' Defaults to Yes. Callers that want a non-consolidated invoice must set it.
 	''' </summary>
-	Public ConsolidateInv As DBConnector.YesNoType = DBConnector.YesNoType.cmlYes
+	Public ConsolidateInv As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 	Public PrintingLayoutID As Long
 	Public Notes As String = ""
 	Public LanguageID As Long

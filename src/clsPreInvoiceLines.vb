@@ -62,9 +62,9 @@ Public Class clsPreInvoiceLines
         Dim typObject As New cls_FMS_PreInvoiceLines
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -464,9 +464,9 @@ Public Class clsPreInvoiceLines
             sSQL = GetSQL_FMS_PreInvoiceLines(typConnection, " WHERE [PreInvoiceHeaderID] = " & lPreInvoiceHeaderID)
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.Failure
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     For i As Integer = 0 To dtsDataset.Tables(0).Rows.Count - 1

@@ -60,7 +60,7 @@ Public Class clsPreInvoiceSubline
             ' The check has three outcomes. Only FalseType (not empty) fills the object. An empty
             ' dataset falls through silently, and ErrorDuringCheck is reported.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.FalseType
+                Case TrueFalseErrorType.False
                     ' Only the row at lRow is read. An index past the last row throws and is
                     ' caught below.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -87,7 +87,7 @@ Public Class clsPreInvoiceSubline
                         Populate_FMS_PreInvoiceSublines.DocumentLineID = .Item("DocumentLineID") 'as long
 
                     End With
-                Case TrueFalseErrorType.ErrorDuringCheck
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -376,7 +376,7 @@ Public Class clsPreInvoiceSubline
 
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.FalseType
+                Case TrueFalseErrorType.False
                     For iTempCount As Integer = 0 To dtsData.Tables(0).Rows.Count - 1
                         ' Grows the array by one slot per row, so after three rows its length is
                         ' 3. No ORDER BY is given, so the order follows what the database returns,
@@ -384,7 +384,7 @@ Public Class clsPreInvoiceSubline
                         ReDim Preserve typSublines(typSublines.Length + 1 - 1)
                         typSublines(typSublines.Length - 1) = Populate_FMS_PreInvoiceSublines(dtsData, typConnection, iTempCount)
                     Next
-                Case TrueFalseErrorType.ErrorDuringCheck
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

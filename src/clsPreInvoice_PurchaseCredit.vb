@@ -28,7 +28,7 @@ Public Class clsPreInvoice_PurchaseCredit
             Dim sSQL As String = ""
 
             'Set the Invoiced Status ID global variable 
-            If _lInvoicedStatusID = 0 Then _lInvoicedStatusID = Val(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_FIN_STATUS", ManageParameters.SearchParam_Types.PARAMETER_ID, 5, SORT_Numeric))
+            If _lInvoicedStatusID = 0 Then _lInvoicedStatusID = Val(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, 5, SearchParam_SortByTypes.NumField1))
 
             ' The credit is loaded only when none is passed or its ID is 0. A passed credit is
             ' used as is, including its lines and extra charges. Because the parameter is ByRef,
@@ -195,18 +195,18 @@ Public Class clsPreInvoice_PurchaseCredit
             If _lInvoiceTypeID = 0 Then
                 ' Both IDs are loaded only when _lInvoiceTypeID is 0, so _lPurchaseCreditTypeID is
                 ' never loaded on its own.
-                _lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.PARAMETER_ID, INVOICE_RECORD_TYPE_INVOICES, SORT_Numeric))
-                _lPurchaseCreditTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.PARAMETER_ID, INVOICE_RUN_TYPE_PURCHASE_CREDITS, SORT_Numeric))
+                _lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, INVOICE_RECORD_TYPE_INVOICES, SearchParam_SortByTypes.NumField1))
+                _lPurchaseCreditTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.NumField1, INVOICE_RUN_TYPE_PURCHASE_CREDITS, SearchParam_SortByTypes.NumField1))
             End If
 
-            If _sExtraCharge = "" Then _sExtraCharge = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.TRANSLATION_ID, "Extra Charge", SORT_TranslationID)
+            If _sExtraCharge = "" Then _sExtraCharge = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Extra Charge", SearchParam_SortByTypes.Description)
 
             Dim InvoiceHeader As New cls_FMS_InvoiceHeader
             Dim sArea As String = ""
             With New clsPickupDeliveryArea
                 ' Fills sArea from the receiver area ID; the result is written to TextField4
                 ' below.
-                .GetDetails(typPurchaseCredit.ReceiverAreaID, sArea, , , , AdvancedTextBox.eSearchField.UNIQUE_FLAG, typConnection.chlHandler)
+                .GetDetails(typPurchaseCredit.ReceiverAreaID, sArea, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             End With
 
             '==========================================================

@@ -40,7 +40,7 @@ Public Class clsPreInvoice_SalesOrder
 
 			InitialiseVariables(typConnection)
 
-			If _sExtraCharge = "" Then _sExtraCharge = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.cmlParam_Category, "Extra Charge", SearchParam_SortByTypes.cmlSortBy_Name)
+			If _sExtraCharge = "" Then _sExtraCharge = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Extra Charge", SearchParam_SortByTypes.Description)
 
 			Dim typInvoice As New cls_FMS_InvoiceHeader
 			Dim sChargeZone As String = ""
@@ -56,7 +56,7 @@ Public Class clsPreInvoice_SalesOrder
 			With typInvoice
 				' A credit note keeps the ID of the invoice it credits. An invoice leaves
 				' CreditNotesInvoiceID at its default.
-				If typSalesOrder.IsCreditNote = YesNoType.cmlYes Then
+				If typSalesOrder.IsCreditNote = YesNoType.Yes Then
 					.Type_InvCred = _lCreditNoteTypeID
 					.CreditNotesInvoiceID = typSalesOrder.CreditInvoiceID
 				Else
@@ -79,7 +79,7 @@ Public Class clsPreInvoice_SalesOrder
 				.TotalTax = typSalesOrder.Tax
 				.SubTotal = typSalesOrder.SubTotal
 				.TotalExtras = typSalesOrder.TotalExtraCharges
-				.ConsolidateInv = YesNoType.cmlNo
+				.ConsolidateInv = YesNoType.No
 
 				.Notes = typSalesOrder.Notes
 				.LanguageID = typConnection.chlHandler.Language.CurrentLanguageID
@@ -258,10 +258,10 @@ Public Class clsPreInvoice_SalesOrder
 	Private Shared Sub InitialiseVariables(typConnection As clsConnectionVars)
 		Try
 			If _lInvoiceTypeID = 0 Then
-				_lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.cmlParam_Convert, InvoiceRecordTypes.Invoice, SearchParam_SortByTypes.cmlSortBy_Value))
-				_lCreditNoteTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.cmlParam_Convert, InvoiceRecordTypes.CreditDebitNote, SearchParam_SortByTypes.cmlSortBy_Value))
-				_lSalesInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", SearchParam_Types.cmlParam_Convert, ServicesRunTypes.Sales_Invoice, SearchParam_SortByTypes.cmlSortBy_Value))
-				_lExciseDutyID = Val(typConnection.prmParameters.GetParamID("SALES_EXTRA_CHARGES", SearchParam_Types.cmlParam_ChargeTypes, SalesExtraChargeType.ExciseDuty, SearchParam_SortByTypes.cmlSortBy_Value))
+				_lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, InvoiceRecordTypes.Invoice, SearchParam_SortByTypes.ID))
+				_lCreditNoteTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, InvoiceRecordTypes.CreditDebitNote, SearchParam_SortByTypes.ID))
+				_lSalesInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", SearchParam_Types.NumField1, ServicesRunTypes.Sales_Invoice, SearchParam_SortByTypes.ID))
+				_lExciseDutyID = Val(typConnection.prmParameters.GetParamID("SALES_EXTRA_CHARGES", SearchParam_Types.NumField1, SalesExtraChargeType.ExciseDuty, SearchParam_SortByTypes.ID))
 			End If
 		Catch ex As Exception
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -285,7 +285,7 @@ Public Class clsPreInvoice_SalesOrder
 			Dim bok As Boolean
 
 			' The "invoiced" financial status ID, cached for the life of the process.
-			If _lInvoicedStatusID = 0 Then _lInvoicedStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.cmlParam_Convert, SalesOrderFinStatus.invoiced, SearchParam_SortByTypes.cmlSortBy_Value))
+			If _lInvoicedStatusID = 0 Then _lInvoicedStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, SalesOrderFinStatus.invoiced, SearchParam_SortByTypes.ID))
 
 
 			' The order is reloaded when none is passed or it has no ID. Because the parameter is
@@ -360,11 +360,11 @@ Public Class clsPreInvoice_SalesOrder
 				If typSalesOrder.IsCreditNote Then
 					' When the warehouse uses an order prefix, the credit-note auto-number context
 					' value is put in front of it. Without one, the prefix stays empty.
-					If sOrderNumberPrefix <> "" Then sOrderNumberPrefix = clsParamVar.GetValue(typConnection, "AUTO_NUMBER", ReturnTypes.cmlString, "CREDIT_NOTES", ReturnTypes.cmlContextValue, False, False) & sOrderNumberPrefix
+					If sOrderNumberPrefix <> "" Then sOrderNumberPrefix = clsParamVar.GetValue(typConnection, "AUTO_NUMBER", ReturnTypes.Code, "CREDIT_NOTES", ReturnTypes.Value, False, False) & sOrderNumberPrefix
 
 					sSQL = sSQL & " SET " & sVarName & " = (" & clsCommonFunctions.GenerateNumber("CREDIT_NOTES", typConnection, sOrderNumberPrefix, "", False, "", 0, False) & ")"
 				Else
-					If sOrderNumberPrefix <> "" Then sOrderNumberPrefix = clsParamVar.GetValue(typConnection, "AUTO_NUMBER", ReturnTypes.cmlString, "INVOICE", ReturnTypes.cmlContextValue, False, False) & sOrderNumberPrefix
+					If sOrderNumberPrefix <> "" Then sOrderNumberPrefix = clsParamVar.GetValue(typConnection, "AUTO_NUMBER", ReturnTypes.Code, "INVOICE", ReturnTypes.Value, False, False) & sOrderNumberPrefix
 
 					sSQL = sSQL & " SET " & sVarName & " = (" & clsCommonFunctions.GenerateNumber("INVOICE", typConnection, sOrderNumberPrefix, "", False, "", 0, False) & ")"
 				End If
@@ -497,11 +497,11 @@ Public Class clsPreInvoice_SalesOrder
 			sSQL = sSQL & "DECLARE " & sVarName & " AS Varchar(50) " & vbCrLf
 
 			If typSalesOrder.IsCreditNote Then
-				If sOrderNumberPrefix <> "" Then sOrderNumberPrefix = clsParamVar.GetValue(typConnection, "AUTO_NUMBER", ReturnTypes.cmlString, "CREDIT_NOTES", ReturnTypes.cmlContextValue, False, False) & sOrderNumberPrefix
+				If sOrderNumberPrefix <> "" Then sOrderNumberPrefix = clsParamVar.GetValue(typConnection, "AUTO_NUMBER", ReturnTypes.Code, "CREDIT_NOTES", ReturnTypes.Value, False, False) & sOrderNumberPrefix
 
 				sSQL = sSQL & " SET " & sVarName & " = (" & clsCommonFunctions.GenerateNumber("CREDIT_NOTES", typConnection, sOrderNumberPrefix, "", False, "", 0, False) & ")"
 			Else
-				If sOrderNumberPrefix <> "" Then sOrderNumberPrefix = clsParamVar.GetValue(typConnection, "AUTO_NUMBER", ReturnTypes.cmlString, "INVOICE", ReturnTypes.cmlContextValue, False, False) & sOrderNumberPrefix
+				If sOrderNumberPrefix <> "" Then sOrderNumberPrefix = clsParamVar.GetValue(typConnection, "AUTO_NUMBER", ReturnTypes.Code, "INVOICE", ReturnTypes.Value, False, False) & sOrderNumberPrefix
 
 				sSQL = sSQL & " SET " & sVarName & " = (" & clsCommonFunctions.GenerateNumber("INVOICE", typConnection, sOrderNumberPrefix, "", False, "", 0, False) & ")"
 			End If

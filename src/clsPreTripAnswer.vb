@@ -17,9 +17,9 @@ Public Class clsPreTripAnswer
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     drTMS_PreTripAnswer = dtsDataset.Tables(0).Rows(CInt(lRow))
                     'populate columns
                     With drTMS_PreTripAnswer
@@ -295,9 +295,9 @@ Public Class clsPreTripAnswer
             dtsPreTripAnswerLines = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsPreTripAnswerLines)
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     For i = 0 To dtsPreTripAnswerLines.Tables(0).Rows.Count - 1
                         ' Images are never loaded here. Use GetPreTripAnswerImage for a signature.
                         typAnswer = Populate_TMS_PreTripAnswer(dtsPreTripAnswerLines, False, typConnection, i)
@@ -327,9 +327,9 @@ Public Class clsPreTripAnswer
             dtsSignature = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSignature)
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     If Not IsDBNull(dtsSignature.Tables(0).Rows(0).Item("SignatureImage")) Then
                         imgSignature = clsImages.BytesToImage(dtsSignature.Tables(0).Rows(0).Item("SignatureImage"), typConnection)
                     End If

@@ -397,7 +397,7 @@ Public Class clsPreTripAnswerLine
             ' Tables(0). On Err the caller gets a DataView with no table, but on an exception it
             ' gets Nothing, so callers must handle both.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                     typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case Else

@@ -167,7 +167,7 @@ Public Class clsPrincipal
             Dim dstData As DataSet = typConnection.dbcConnector.GetDataSet(sSql)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case TrueFalseErrorType.Undefined
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return 0
                 Case TrueFalseErrorType.False
@@ -188,7 +188,7 @@ Public Class clsPrincipal
             Dim dstData As DataSet = typConnection.dbcConnector.GetDataSet(sSql)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case TrueFalseErrorType.Undefined
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return 0
                 Case TrueFalseErrorType.False
@@ -240,7 +240,7 @@ Public Class clsPrincipal
             Dim dstDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSql)
             With typConnection
                 Select Case .dbcConnector.DatasetIsEmpty(dstDataset)
-                    Case TrueFalseErrorType.Undefined
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
                     Case TrueFalseErrorType.False
@@ -302,7 +302,7 @@ Public Class clsPrincipal
                                 typWMS_Principal._OrigUseCycleCounting = typWMS_Principal.UseCycleCounting
 
                             End With
-                        Case TrueFalseErrorType.Undefined
+                        Case TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End Select
                 End With
@@ -538,7 +538,7 @@ Optional ByVal sCondition As String = "") As String
             sSql &= " WHERE Debtor.DebtorNo = " & typConnection.dbcConnector.Str2SQL(sCode)
             dstData = typConnection.dbcConnector.GetDataSet(sSql)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case TrueFalseErrorType.Undefined
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return Nothing
                 Case TrueFalseErrorType.True
@@ -592,7 +592,7 @@ Optional ByVal sCondition As String = "") As String
         Try
             Dim sSql As String = ""
 
-            If eSearch <> eSearchField.SearchByID Then
+            If eSearch <> eSearchField.ID Then
                 ' TOP 2 is enough to tell one match from several for the row count check below,
                 ' without fetching every match.
                 sSql &= " SELECT TOP 2 * FROM ("
@@ -618,7 +618,7 @@ Optional ByVal sCondition As String = "") As String
 
             ' A search by ID skips the wrapping query and TOP 2, and filters on the principal's
             ' own ID directly.
-            If eSearch = eSearchField.SearchByID Then
+            If eSearch = eSearchField.ID Then
                 sSql &= " WHERE [WMS_Principal].[ID] = " & lID
             Else
                 ' The alias wraps the inner query so the WHERE can test DebtorNo and DebtorName by
@@ -628,9 +628,9 @@ Optional ByVal sCondition As String = "") As String
                 sSql &= " WHERE "
 
                 Select Case eSearch
-                    Case eSearchField.SearchByCode
+                    Case eSearchField.Code
                         sSql &= " [DebtorNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.SearchByDescription
+                    Case eSearchField.Description
                         sSql &= " [DebtorName] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
 
@@ -644,7 +644,7 @@ Optional ByVal sCondition As String = "") As String
             Dim dstData As DataSet = chlHandler.DatabaseObject.GetDataSet(sSql)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstData)
-                Case TrueFalseErrorType.Undefined
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.True
@@ -676,7 +676,7 @@ Optional ByVal sCondition As String = "") As String
             Dim dstData As DataSet = typConnection.dbcConnector.GetDataSet(sSql)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
-                Case TrueFalseErrorType.Undefined
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return ""
                 Case TrueFalseErrorType.True
@@ -706,7 +706,7 @@ Optional ByVal sCondition As String = "") As String
             ' Any row means stock on hand or an open order line. A query error is reported and
             ' returns False, the same answer as none.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.Undefined
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     Return True

@@ -13,7 +13,7 @@ Public Class clsPrincipalDefault
             ' passed over silently.
             Dim eDatasetState As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             If eDatasetState <> TrueFalseErrorType.Error Then
-                If eDatasetState = TrueFalseErrorType.FalseType Then
+                If eDatasetState = TrueFalseErrorType.False Then
                     ' Only row iRow is read and any other rows are ignored. When the dataset has
                     ' no rows, the object keeps its defaults: ID 0 and Active Yes.
                     With dtsDataset.Tables(0).Rows(iRow)
@@ -336,9 +336,9 @@ Public Class clsPrincipalDefault
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTemp)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FalseType
+                Case TrueFalseErrorType.False
                     bNoErrors = True
-                Case TrueFalseErrorType.TrueType
+                Case TrueFalseErrorType.True
             End Select
 
         Catch ex As Exception

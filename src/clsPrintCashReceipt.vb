@@ -247,7 +247,7 @@ Public Class clsPrintCashReceipt
 
             If eDatasetEmpty = -1 Then
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-            ElseIf eDatasetEmpty = DBConnector.TrueFalseErrorType.FALSE_VALUE Then
+            ElseIf eDatasetEmpty = DBConnector.TrueFalseErrorType.False Then
 
                 'Return the statement dataset
                 hstPrintFormats = New Hashtable
@@ -293,8 +293,8 @@ Public Class clsPrintCashReceipt
                 _hstPrintFormats = LoadFormats("CASH_RECEIPT_PRINT_FORMAT", _dteLastUpdated, _lCurrentLanguageID)
 
 
-                _sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.EqualTo, "Reprint", SearchParam_SortByTypes.SortByDescription)
-                _sChequeNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.EqualTo, "Cheque No", SearchParam_SortByTypes.SortByDescription)
+                _sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint", SearchParam_SortByTypes.Description)
+                _sChequeNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Cheque No", SearchParam_SortByTypes.Description)
             Else
                 If clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "CASH_RECEIPT_PRINT_FORMAT", typConnection) Then
                     _hstPrintFormats = LoadFormats("CASH_RECEIPT_PRINT_FORMAT", _dteLastUpdated, _lCurrentLanguageID)
@@ -519,7 +519,7 @@ Public Class clsPrintCashReceipt
 
             ' Copies are only produced when the CASHRECEIPT_COPIES default matches the Yes enum
             ' value. Otherwise _sPages stays a single set with %CopyType% left as is.
-            If Val(_typDefaultValueVar_CR.GetValue("CASHRECEIPT_COPIES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(_typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.EnumValue) Then
+            If Val(_typDefaultValueVar_CR.GetValue("CASHRECEIPT_COPIES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(_typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 Dim ds As DataSet
 
                 'Get the criterias for printing multiple copies

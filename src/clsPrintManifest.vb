@@ -141,7 +141,7 @@ Public Class clsPrintManifest
         Get
             ' True only when the PRINT_MANIFEST_CONNOTE default maps to YESNO enum code 1. The
             ' getter reads the default again on every call.
-            _bPrintManifestConsignment = (clsParamVar.GetEnum(typConnection, "YESNO", _typManifestDefaults(typConnection).GetValue_DefaultValue("PRINT_MANIFEST_CONNOTE"), ManageParameters.ReturnTypes.enum_Code, False) = 1)
+            _bPrintManifestConsignment = (clsParamVar.GetEnum(typConnection, "YESNO", _typManifestDefaults(typConnection).GetValue_DefaultValue("PRINT_MANIFEST_CONNOTE"), ManageParameters.ReturnTypes.NumField1, False) = 1)
             Return _bPrintManifestConsignment
         End Get
         Set(value As Boolean)
@@ -162,7 +162,7 @@ Public Class clsPrintManifest
 
     Public Shared Property PrintClientInvoice(typConnection As clsConnectionVars) As Boolean
         Get
-            _bPrintClientInvoice = (clsParamVar.GetEnum(typConnection, "YESNO", _typManifestDefaults(typConnection).GetValue_DefaultValue("PRINT_THIRD_PARTY_INVOICE"), ManageParameters.ReturnTypes.enum_Code, False) = 1)
+            _bPrintClientInvoice = (clsParamVar.GetEnum(typConnection, "YESNO", _typManifestDefaults(typConnection).GetValue_DefaultValue("PRINT_THIRD_PARTY_INVOICE"), ManageParameters.ReturnTypes.NumField1, False) = 1)
             Return _bPrintClientInvoice
         End Get
         Set(value As Boolean)
@@ -251,7 +251,7 @@ Public Class clsPrintManifest
             _sSPAFormat = sSPAFormat
             ' manifest
             _typManifest = clsTMS_Manifest.GetTMS_Manifest(lManifestID, typConnection, False)
-            _eManifestStatus = CType(clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ManageParameters.ReturnTypes.Code, _typManifest.StatusID, ManageParameters.ReturnTypes.enum_Code, False, False), e_ManifestStatus)
+            _eManifestStatus = CType(clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ManageParameters.ReturnTypes.Code, _typManifest.StatusID, ManageParameters.ReturnTypes.NumField1, False, False), e_ManifestStatus)
 
             ' get the print query from the clsGridInfo function
             sTemp = clsGridInfo.GetSQLStatement("WHERE [NAME] = 'prnManifestPrintQuery'", typConnection).SQL_Statement.Replace("%ManifestID%", lManifestID.ToString)
@@ -367,7 +367,7 @@ Public Class clsPrintManifest
             _dtvView.Table.AcceptChanges()
 
             ' Remove the supplementary rows - just keep the parent one
-            _dtvView.RowFilter = "Deleted = " & YesNoType.Yes
+            _dtvView.RowFilter = "Deleted = " & DBConnector.YesNoType.Yes
             ' With the Deleted filter on, each Delete drops the row out of the view, so index 0 is
             ' always the next row to remove.
             Do While _dtvView.Count > 0
@@ -667,7 +667,7 @@ Public Class clsPrintManifest
                     stbReport.Replace("%ProperShippingDesc%", HttpUtility.HtmlEncode(.Item("DGShippingDesc").ToString))
                     If Not IsDBNull(.Item("DGClassID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_CLASS", ManageParameters.SearchParam_Types.GetByID, CStr(.Item("DGClassID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamID("DG_CLASS", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGClassID")), ManageParameters.SearchParam_SortByTypes.Code)
                         stbReport.Replace("%Class%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%Class%", HttpUtility.HtmlEncode(""))
@@ -675,7 +675,7 @@ Public Class clsPrintManifest
 
                     If Not IsDBNull(.Item("DGSubClassID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_SUBCLASS", ManageParameters.SearchParam_Types.GetByID, CStr(.Item("DGSubClassID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamID("DG_SUBCLASS", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGSubClassID")), ManageParameters.SearchParam_SortByTypes.Code)
                         stbReport.Replace("%SubRisk%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%SubRisk%", HttpUtility.HtmlEncode(""))
@@ -683,7 +683,7 @@ Public Class clsPrintManifest
 
                     If Not IsDBNull(.Item("DGPackGroupID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_PACKGROUP", ManageParameters.SearchParam_Types.GetByID, CStr(.Item("DGPackGroupID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamID("DG_PACKGROUP", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGPackGroupID")), ManageParameters.SearchParam_SortByTypes.Code)
                         stbReport.Replace("%PackagingGroup%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%PackagingGroup%", HttpUtility.HtmlEncode(""))
@@ -1209,7 +1209,7 @@ Public Class clsPrintManifest
 
             stbReport.Replace("%PrintWhen%", HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatDate(Now, "DATE_AndTime")))
             stbReport.Replace("%PrintedBy%", HttpUtility.HtmlEncode(typConnection.chlHandler.UserName))
-            stbReport.Replace("%PrintedByName%", HttpUtility.HtmlEncode(clsUser.GetUser(typConnection.chlHandler.UserID).Name))
+            stbReport.Replace("%PrintedByName%", HttpUtility.HtmlEncode(ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID).Name))
 
 
             '   Work out company address etc from info stored in database
@@ -1443,7 +1443,7 @@ Public Class clsPrintManifest
 
             stbReport.Replace("%PrintWhen%", HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatDate(Now, "DATE_AndTime")))
             stbReport.Replace("%PrintedBy%", HttpUtility.HtmlEncode(typConnection.chlHandler.UserName))
-            stbReport.Replace("%PrintedByName%", HttpUtility.HtmlEncode(clsUser.GetUser(typConnection.chlHandler.UserID).Name))
+            stbReport.Replace("%PrintedByName%", HttpUtility.HtmlEncode(ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID).Name))
 
             stbReport.Replace("%SubcontractorCost%", HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(_dSubcontractorCost, "Currency")))
 
@@ -2090,11 +2090,11 @@ Public Class clsPrintManifest
             Dim bCollate As Boolean = CollateStorageCategories(typConnection)
 
             If eManifestJobType = e_ManifestJobType.Local Then
-                lReportItemID = clsParamVar.GetID(typConnection, "ICS_FORMS_REPORT_ITEM", CInt(enumICSFormsReportItem.Manifest_Local), ManageParameters.ReturnTypes.enum_Code, False)
+                lReportItemID = clsParamVar.GetID(typConnection, "ICS_FORMS_REPORT_ITEM", CInt(enumICSFormsReportItem.Manifest_Local), ManageParameters.ReturnTypes.NumField1, False)
             Else
                 ' Line-haul manifests never offer storage documents, whatever
                 ' SHOW_STORAGE_CATEGORIES says.
-                lReportItemID = clsParamVar.GetID(typConnection, "ICS_FORMS_REPORT_ITEM", CInt(enumICSFormsReportItem.Manifest_Line_Haul), ManageParameters.ReturnTypes.enum_Code, False)
+                lReportItemID = clsParamVar.GetID(typConnection, "ICS_FORMS_REPORT_ITEM", CInt(enumICSFormsReportItem.Manifest_Line_Haul), ManageParameters.ReturnTypes.NumField1, False)
                 ' Storage docs do not apply to line haul manifests
                 bShowPrintStorageCategories = False
             End If
@@ -2102,7 +2102,7 @@ Public Class clsPrintManifest
             typFormat = objFormsReportFormat.GetFormsReportFormat(" WHERE [ReportItemID] = " & lReportItemID)
             ' When the report's default output is direct to printer, the dialog does not offer a
             ' preview. The manifest is then sent to the chosen printer.
-            If clsParamVar.GetEnum(typConnection, "ICS_FORMS_REPORT_DESTINATION", typFormat.DefaultOutputTypeID, ManageParameters.ReturnTypes.enum_Code, False) = enumICSFormsOutputDestination.DirectToPrinter Then
+            If clsParamVar.GetEnum(typConnection, "ICS_FORMS_REPORT_DESTINATION", typFormat.DefaultOutputTypeID, ManageParameters.ReturnTypes.NumField1, False) = enumICSFormsOutputDestination.DirectToPrinter Then
                 bFirstPass = False
             End If
 
@@ -2298,9 +2298,9 @@ Public Class clsPrintManifest
 
             ' Only categories with FlagField1 set to Yes and NumField1 equal to this reference
             ' type are offered. The same reference type filters the documents at print time.
-            Dim lRefTypeID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", 18, ManageParameters.ReturnTypes.enum_Code, False)
+            Dim lRefTypeID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", 18, ManageParameters.ReturnTypes.NumField1, False)
             dvCat = clsParamVar.GetParamDataView(typConnection, "DOCUMENT_STORAGE_CATEGORY", True, True)
-            dvCat.RowFilter = "FlagField1 = " & ICS_Enums.YesNoType.Yes & " AND NumField1 = " & lRefTypeID
+            dvCat.RowFilter = "FlagField1 = " & DBConnector.YesNoType.Yes & " AND NumField1 = " & lRefTypeID
 
             For Each drv As DataRowView In dvCat
                 ' The first category reuses the controls placed in the form designer. Later ones
@@ -2450,7 +2450,7 @@ Public Class clsPrintManifest
             Dim sDocumentFile As String = ""
             Dim docStore As SystemPublicInterface.cls_FileStructure
             Dim pstSettings As Drawing.Printing.PrinterSettings = New Drawing.Printing.PrinterSettings
-            Dim lRefTypeID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", 18, ManageParameters.ReturnTypes.enum_Code, False)
+            Dim lRefTypeID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", 18, ManageParameters.ReturnTypes.NumField1, False)
 
             ' Grouping per order and document means a document reached through several manifest
             ' lines prints once, ordered by its lowest OrderPosition.
@@ -2464,7 +2464,7 @@ Public Class clsPrintManifest
                 & " FROM TMS_ManifestLine " & vbNewLine _
                 & " INNER JOIN CustomerOrder ON CustomerOrder.ConsignmentID = TMS_ManifestLine.ConsignmentID " & vbNewLine _
                 & " INNER JOIN DocumentStorage DOC ON DOC.ReferenceID = CustomerOrder.ID AND DOC.ReferenceTypeID = " & lRefTypeID & vbNewLine _
-                & " WHERE CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 8, ManageParameters.ReturnTypes.enum_Code, False) & vbNewLine _
+                & " WHERE CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 8, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine _
                 & " AND TMS_ManifestLine.ManifestID = " & lManifestID & vbNewLine _
                 & " AND DOC.CategoryID IN (" & String.Join(",", dicCategoryPrinters.Keys) & ") "
 
@@ -2489,7 +2489,7 @@ Public Class clsPrintManifest
 
             End Select
 
-            sDocumentPath = clsDirectoryConfig.GetDirectoryPath(ICS_Enums.eDirectoryType.DocumentStorage, typConnection)
+            sDocumentPath = clsDirectoryConfig.GetDirectoryPath(eDirectoryType.DocumentStorage, typConnection)
 
             If Not sDocumentPath.EndsWith("\") Then
                 sDocumentPath &= "\"
@@ -2539,7 +2539,7 @@ Public Class clsPrintManifest
             eManifestStatus = clsTMS_Manifest.GetManifestStatus(lManifestID, sManifestStatusName, typConnection)
             ' The status returned is compared with the parameter ID that maps to the Unloaded enum
             ' code, not with the enum value itself.
-            If eManifestStatus = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", CInt(e_ManifestStatus.Unloaded), ManageParameters.ReturnTypes.enum_Code, False) Then
+            If eManifestStatus = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", CInt(e_ManifestStatus.Unloaded), ManageParameters.ReturnTypes.NumField1, False) Then
                 If Val(_typManifestDefaults(typConnection).GetValue("PRINT_LOAD_PLAN", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.Code)) Then
                     bPrintLoadPlan = True
                 End If

@@ -47,7 +47,7 @@ Public Class clsPrintManifestTallySheet
 			iReturn = typConnection.dbcConnector.DatasetIsEmpty(dsFormats)
 			' On Failure the error is reported and any earlier cache is kept. An empty parameter
 			' set also keeps the earlier cache.
-			If iReturn <> TrueFalseErrorType.Failure Then
+			If iReturn <> TrueFalseErrorType.Error Then
 				If iReturn = TrueFalseErrorType.False Then
 					_hstFormats = New Hashtable
 					For iType = 0 To dsFormats.Tables(0).Rows.Count - 1
@@ -77,7 +77,7 @@ Public Class clsPrintManifestTallySheet
 			Dim sSQL As String = ""
 			' Each missing query or failed load exits with the views left as they are.
 			' PrintDocument checks for that case.
-			typSQLStatement = GetSQLStatement("WHERE [NAME] = 'prnTallySheetManifestPrintQuery'", typConnection)
+			typSQLStatement = clsGridInfo.GetSQLStatement("WHERE [NAME] = 'prnTallySheetManifestPrintQuery'", typConnection)
 			If typSQLStatement.SQL_Statement = "" Then
 				typConnection.chlHandler.MLMsg_Handler("clsPrintManifestTallySheet_1", MsgBoxStyle.Exclamation)
 				Exit Sub
@@ -93,7 +93,7 @@ Public Class clsPrintManifestTallySheet
 				Exit Sub
 			End If
 
-			typSQLStatement = GetSQLStatement("WHERE [Name] = 'prnTallySheetConsignmentPrintQuery'", typConnection)
+			typSQLStatement = clsGridInfo.GetSQLStatement("WHERE [Name] = 'prnTallySheetConsignmentPrintQuery'", typConnection)
 			If typSQLStatement.SQL_Statement = "" Then
 				typConnection.chlHandler.MLMsg_Handler("clsPrintManifestTallySheet_2", MsgBoxStyle.Exclamation)
 				Exit Sub

@@ -238,10 +238,10 @@ Public Class clsPrintPromptPayment
             Dim setParams As DataSet = _typConnection.prmParameters.GetParamDataset(sParamName, True, False)
 
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(setParams)
-                Case TrueFalseErrorType.Error_Occurred
+                Case TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     hsFormats = New Hashtable
 
                     Dim iLoop As Integer
@@ -290,10 +290,10 @@ Public Class clsPrintPromptPayment
             If _hstPrintFormats Is Nothing Or (_lCurrentLanguageID <> _typConnection.chlHandler.Language.CurrentLanguageID) Then
                 'Not printed anything so far or just language has changed
                 _hstPrintFormats = LoadFormats("PROMPT_PAYMENT_PRINT_FORMAT", _dteLastUpdated, _lCurrentLanguageID)
-                _sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.ByDescription, "Reprint", SearchParam_SortByTypes.ByNumField2)
+                _sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint", SearchParam_SortByTypes.Description)
                 ' This is the translated label printed as %ChequeDesc% in the header and
                 ' %ChequeLabel% in the footer.
-                _sChequeNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.ByDescription, "Cheque No", SearchParam_SortByTypes.ByNumField2)
+                _sChequeNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Cheque No", SearchParam_SortByTypes.Description)
 
             Else
                 If clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "PROMPT_PAYMENT_PRINT_FORMAT", typConnection) Then
@@ -429,7 +429,7 @@ Public Class clsPrintPromptPayment
 
             ' After the loop above, _stbCurrentPage holds only the last page's text, so images
             ' are collected from that page alone.
-            Print_Preview.clsPrinting.GetPrintingImages(_stbCurrentPage.ToString, _hstImages, _typConnection)
+            clsPrinting.GetPrintingImages(_stbCurrentPage.ToString, _hstImages, _typConnection)
 
             Dim prnPreview As New Print_Preview.PrintPreview(False)
             ' SuppressMessages marks batch runs. Errors inside the preview component are then
@@ -592,10 +592,10 @@ Public Class clsPrintPromptPayment
             Dim sAmount As String = ""
 
             With _typPromptPayment
-                Dim typPayType As cls_Param = clsParamVar.GetClass(_typConnection, "PAYMENT_TYPE", ReturnTypes.ByID, .PaymentMethodID, False)
+                Dim typPayType As cls_Param = clsParamVar.GetClass(_typConnection, "PAYMENT_TYPE", ReturnTypes.ID, .PaymentMethodID, False)
 
                 Dim typBankAccount As cls_FMS_BankAccount = clsBankAccount.GetFMS_BankAccount(.BankAccountID, _typConnection)
-                Dim typBank As cls_Param = clsParamVar.GetClass(_typConnection, "FMS_BANK", ReturnTypes.ByID, typBankAccount.BankID, False)
+                Dim typBank As cls_Param = clsParamVar.GetClass(_typConnection, "FMS_BANK", ReturnTypes.ID, typBankAccount.BankID, False)
                 Dim typCheque As cls_ChequeRegister = clsCheque.GetCheque(.ChequeID, _typConnection)
 
                 sbFooter.Replace("%PaymentRef%", System.Web.HttpUtility.HtmlEncode(.PaymentRef))

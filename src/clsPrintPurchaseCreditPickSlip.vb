@@ -99,7 +99,7 @@ Public Class clsPrintPurchaseCreditPickSlip
 			S.IsDespatch = False
 			' _typDefaultValueVar is shared and only created by the constructor, so it must be
 			' read after the instance above exists.
-			S.PrintZeroLines = (Val(_typDefaultValueVar.GetValue("PC_PRINTZEROLINES_PS", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.IntID))
+			S.PrintZeroLines = (Val(_typDefaultValueVar.GetValue("PC_PRINTZEROLINES_PS", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID))
 			S.PrintDocument(True, typConnection)
 		Catch E As Exception
 
@@ -119,7 +119,7 @@ Public Class clsPrintPurchaseCreditPickSlip
 
 			Dim S As New clsPrintPurchaseCreditPickSlip(typPurchaseCredit, typConnection)
 			S.IsDespatch = True
-			S.PrintZeroLines = (Val(_typDefaultValueVar.GetValue("PC_PRINTZEROLINES_DD", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.IntID))
+			S.PrintZeroLines = (Val(_typDefaultValueVar.GetValue("PC_PRINTZEROLINES_DD", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID))
 			S.PrintDocument(True, typConnection)
 		Catch E As Exception
 
@@ -270,10 +270,10 @@ Public Class clsPrintPurchaseCreditPickSlip
 
 				LoadFormats(typConnection)
 
-				_sTelephoneNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.STRING, "Telephone", SearchParam_SortByTypes.DESCRIPTION)
-				_sFaxNumber = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.STRING, "Fax", SearchParam_SortByTypes.DESCRIPTION)
-				_sRePrinted = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.STRING, "Reprint", SearchParam_SortByTypes.DESCRIPTION)
-				_sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.STRING, "(Cont.)", SearchParam_SortByTypes.DESCRIPTION)
+				_sTelephoneNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Telephone", SearchParam_SortByTypes.DESCRIPTION)
+				_sFaxNumber = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Fax", SearchParam_SortByTypes.DESCRIPTION)
+				_sRePrinted = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint", SearchParam_SortByTypes.DESCRIPTION)
+				_sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "(Cont.)", SearchParam_SortByTypes.DESCRIPTION)
 
 			ElseIf clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "PURCHASE_ORDER_PRINT_FORMAT", typConnection) Then
 
@@ -501,16 +501,16 @@ Public Class clsPrintPurchaseCreditPickSlip
 			End If
 
 			If _bDespatchDocket = True Then
-				stbSection.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.STRING, "Delivery Docket", SearchParam_SortByTypes.DESCRIPTION))
+				stbSection.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Delivery Docket", SearchParam_SortByTypes.DESCRIPTION))
 			Else
-				stbSection.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.STRING, "Picking Slip", SearchParam_SortByTypes.DESCRIPTION))
+				stbSection.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Picking Slip", SearchParam_SortByTypes.DESCRIPTION))
 			End If
 
 			If Not _bDespatchDocket Then
 				' A zero or non-numeric copy type leaves the placeholder blank.
 				lngCopyType = CLng(Val(_typDefaultValueVar.GetValue("PC_PICKING_COPY_TYPE", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
 				If lngCopyType > 0 Then
-					sCopyType = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.NUM, CStr(lngCopyType), SearchParam_SortByTypes.DESCRIPTION)
+					sCopyType = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.ID, CStr(lngCopyType), SearchParam_SortByTypes.DESCRIPTION)
 				End If
 			End If
 
@@ -561,7 +561,7 @@ Public Class clsPrintPurchaseCreditPickSlip
 
 				If .ReasonID > 0 Then
 
-					stbSection.Replace("%CreditReasonDesc%", HtmlEncode(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_REASON", SearchParam_Types.NUM, CStr(.ReasonID), SearchParam_SortByTypes.DESCRIPTION)))
+					stbSection.Replace("%CreditReasonDesc%", HtmlEncode(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_REASON", SearchParam_Types.ID, CStr(.ReasonID), SearchParam_SortByTypes.DESCRIPTION)))
 				Else
 					stbSection.Replace("%CreditReasonDesc%", "")
 

@@ -199,10 +199,10 @@ Public Class clsPrintPurchaseCreditRequest
 			' language has changed, because the translations depend on the language.
 			If (_hstPrintFormats Is Nothing) Or (typConnection.chlHandler.Language.CurrentLanguageID <> _lLastLanguageID) Then
 				LoadFormats(typConnection)
-				_sTelephoneNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact, "Telephone")
-				_sFaxNumber = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact, "Fax")
-				_sRePrinted = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact, "Reprint")
-				_sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact, "(Cont.)")
+				_sTelephoneNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Telephone")
+				_sFaxNumber = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Fax")
+				_sRePrinted = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint")
+				_sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "(Cont.)")
 			Else
 				If clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "PURCHASE_ORDER_PRINT_FORMAT", typConnection) Then
 					LoadFormats(typConnection)
@@ -413,10 +413,10 @@ Public Class clsPrintPurchaseCreditRequest
 				sHeader.Replace("%Reference%", HttpUtility.HtmlEncode(.Reference))
 
 				' sTemp is reused; the second lookup overwrites the first name.
-				typUser.GetDetails(.EnteredByID, "", sTemp, "", "", AdvancedTextBox.eSearchField.Exact, typConnection.chlHandler)
+				typUser.GetDetails(.EnteredByID, "", sTemp, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 				sHeader.Replace("%EnteredByName%", HttpUtility.HtmlEncode(sTemp))
 
-				typUser.GetDetails(.RequestedByID, "", sTemp, "", "", AdvancedTextBox.eSearchField.Exact, typConnection.chlHandler)
+				typUser.GetDetails(.RequestedByID, "", sTemp, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 				sHeader.Replace("%RequestedByName%", HttpUtility.HtmlEncode(sTemp))
 
 				typReason = typConnection.prmParameters.GetParamClass("PURCHASE_CREDIT_REASON", .ReasonID)

@@ -133,8 +133,8 @@ Public Class clsPrintPurchaseOrder
             'See if we are using the repair order watermark
             If _typDefaultValueVar Is Nothing Then _typDefaultValueVar = New clsDefaultValueVar(typConnection, "PURCHASE_ORDER")
             ' Batch printing uses only the backorder and repair watermarks.
-            If _typDefaultValueVar.GetValue_DefaultValue("PURCH_WATERMARK_REPAIR") = clsYesNoVar.Yes(typConnection) Then sRepairOrderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "RepairOrder", SearchParam_SortByTypes.sSorted)
-            If _typDefaultValueVar.GetValue_DefaultValue("BACKORDER_WATERMARK") = clsYesNoVar.Yes(typConnection) Then sBackorderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "Backorder", SearchParam_SortByTypes.sSorted)
+            If _typDefaultValueVar.GetValue_DefaultValue("PURCH_WATERMARK_REPAIR") = clsYesNoVar.Yes(typConnection) Then sRepairOrderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "RepairOrder", SearchParam_SortByTypes.Description)
+            If _typDefaultValueVar.GetValue_DefaultValue("BACKORDER_WATERMARK") = clsYesNoVar.Yes(typConnection) Then sBackorderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Backorder", SearchParam_SortByTypes.Description)
 
             'Ask the user for their print settings
             If prtPreview.ShowPrintDialog(prtSettings) <> DialogResult.OK Then Exit Sub
@@ -258,7 +258,7 @@ Public Class clsPrintPurchaseOrder
             'Check if there is an error getting the parameters
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsParams)
                 ' An empty result leaves both caches unchanged.
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     'Store that we have loaded up this language
                     _lLastLanguageID = typConnection.chlHandler.Language.CurrentLanguageID
                     _dicPrintFormats = New Dictionary(Of String, cls_Param)
@@ -278,7 +278,7 @@ Public Class clsPrintPurchaseOrder
 
                     _dicFormatLastUpdated.Item(sFormatName) = _dteLastUpdated
 
-                Case DBConnector.TrueFalseErrorType.ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
             End Select
         Catch excErr As Exception
@@ -342,9 +342,9 @@ Public Class clsPrintPurchaseOrder
 
             'See if we are using the repair order watermark
             If _typDefaultValueVar Is Nothing Then _typDefaultValueVar = New clsDefaultValueVar(typConnection, "PURCHASE_ORDER")
-            If _typDefaultValueVar.GetValue_DefaultValue("PURCH_WATERMARK_REPAIR") = clsYesNoVar.Yes(typConnection) Then _sRepairOrderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "RepairOrder", SearchParam_SortByTypes.sSorted)
-            If _typDefaultValueVar.GetValue_DefaultValue("PURCH_WATERMARK_SPECIAL") = clsYesNoVar.Yes(typConnection) Then _sSpecialOrderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "SpecialOrder", SearchParam_SortByTypes.sSorted)
-            If _typDefaultValueVar.GetValue_DefaultValue("BACKORDER_WATERMARK") = clsYesNoVar.Yes(typConnection) Then _sBackOrderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "Backorder", SearchParam_SortByTypes.sSorted)
+            If _typDefaultValueVar.GetValue_DefaultValue("PURCH_WATERMARK_REPAIR") = clsYesNoVar.Yes(typConnection) Then _sRepairOrderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "RepairOrder", SearchParam_SortByTypes.Description)
+            If _typDefaultValueVar.GetValue_DefaultValue("PURCH_WATERMARK_SPECIAL") = clsYesNoVar.Yes(typConnection) Then _sSpecialOrderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "SpecialOrder", SearchParam_SortByTypes.Description)
+            If _typDefaultValueVar.GetValue_DefaultValue("BACKORDER_WATERMARK") = clsYesNoVar.Yes(typConnection) Then _sBackOrderWatermark = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Backorder", SearchParam_SortByTypes.Description)
 
             'Find out if we use currency codes on the Purchase Orders
             _lDefaultCurrencyID = Val(_typDefaultValueVar.GetValue("PURCH_DEFAULT_CURRENCY", clsDefaultValueVar.EnumReturnValue.DefaultValue))
@@ -353,11 +353,11 @@ Public Class clsPrintPurchaseOrder
             If _lDefaultCurrencyID = _typPurchaseOrder.CurrencyID And Not clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.modDivisions_Activated, typConnection, False) Then    'For the moment only put the code on the Purchase Order if we have multiple divisions and the currency ID is not the default currency
                 _sCurrencyCode = ""
             Else
-                _sCurrencyCode = "(" & typConnection.prmParameters.GetParamID("CURRENCY_TYPE", SearchParam_Types.lngValue, _typPurchaseOrder.CurrencyID, SearchParam_SortByTypes.lngValue) & ")"
+                _sCurrencyCode = "(" & typConnection.prmParameters.GetParamID("CURRENCY_TYPE", SearchParam_Types.ID, _typPurchaseOrder.CurrencyID, SearchParam_SortByTypes.Description) & ")"
             End If
 
             'See if we require authorisation
-            If CLng(Val(_typDefaultValueVar.GetValue("PURCH_REQUIRE_AUTH", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.lngYes, ReturnTypes.ID) Then
+            If CLng(Val(_typDefaultValueVar.GetValue("PURCH_REQUIRE_AUTH", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID) Then
                 _bRequiresAuthorisation = True
             End If
 
@@ -365,12 +365,12 @@ Public Class clsPrintPurchaseOrder
             If Not _dicFormats.ContainsKey(sFormatName) Or typConnection.chlHandler.Language.CurrentLanguageID <> _lLastLanguageID Then
                 LoadFormats(sFormatName, typConnection)
                 'Get the translations
-                _sTelephoneNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "Telephone", SearchParam_SortByTypes.sSorted)
-                _sFaxNumber = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "Fax", SearchParam_SortByTypes.sSorted)
-                _sRePrinted = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "Reprint", SearchParam_SortByTypes.sSorted)
-                _sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "(Cont.)", SearchParam_SortByTypes.sSorted)
-                _sHeadOffice = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "Head Office", SearchParam_SortByTypes.sSorted)
-                _sBranch = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.lngTextField2, "Branch", SearchParam_SortByTypes.sSorted)
+                _sTelephoneNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Telephone", SearchParam_SortByTypes.Description)
+                _sFaxNumber = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Fax", SearchParam_SortByTypes.Description)
+                _sRePrinted = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint", SearchParam_SortByTypes.Description)
+                _sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "(Cont.)", SearchParam_SortByTypes.Description)
+                _sHeadOffice = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Head Office", SearchParam_SortByTypes.Description)
+                _sBranch = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Branch", SearchParam_SortByTypes.Description)
 
                 'Get the excise types which will be used in look up
                 _lEXDBulk = Val(clsParamVar.GetValue(typConnection, "PRODUCT_TYPE", ReturnTypes.Code, "Bulk", ReturnTypes.ID, False, False))
@@ -633,7 +633,7 @@ Public Class clsPrintPurchaseOrder
                 stbHeader.Replace("%OurEmail%", HttpUtility.HtmlEncode(.EmailAddress))
                 stbHeader.Replace("%OurContact%", HttpUtility.HtmlEncode(.OperationContact))
                 If clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.modDivisions_Activated, typConnection, False) Then
-                    Dim typParam = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.lngValue, "HO_BRANCH")
+                    Dim typParam = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.Code, "HO_BRANCH")
                     ' Treated as the head office when the company branch equals TextField1 of the
                     ' HO_BRANCH preference.
                     If .CompBranch = typParam.TextField1 Then
@@ -734,11 +734,11 @@ Public Class clsPrintPurchaseOrder
             Dim dtsEmail As System.Data.DataSet = clsEmail.GetEmail_Default_Dataset(eReferenceType, lReferenceID, typConnection)
             With typConnection.chlHandler.DatabaseObject
                 Select Case .DatasetIsEmpty(dtsEmail)
-                    Case DBConnector.TrueFalseErrorType.FALSE
+                    Case DBConnector.TrueFalseErrorType.False
                         For iCount As Integer = 0 To dtsEmail.Tables(0).Rows.Count - 1
                             lstEmailIDs.Add(clsEmail.Populate_Email(typConnection, dtsEmail, iCount))
                         Next
-                    Case DBConnector.TrueFalseErrorType.ERROR
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException, vbCritical)
                 End Select
             End With
@@ -1375,7 +1375,7 @@ Public Class clsPrintPurchaseOrder
 
             ' Excise quantities are worked out only when USE_EXCISE_FOR_PURCHASE_ORDER holds the
             ' Yes ID.
-            Dim bUseExcise As Boolean = CLng(Val(_typDefaultValueVar.GetValue("USE_EXCISE_FOR_PURCHASE_ORDER", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.lngYes, ReturnTypes.ID)
+            Dim bUseExcise As Boolean = CLng(Val(_typDefaultValueVar.GetValue("USE_EXCISE_FOR_PURCHASE_ORDER", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID)
 
             iLineHeight = _iCurrPageHeight
 
@@ -1608,7 +1608,7 @@ Public Class clsPrintPurchaseOrder
 
             With dtsDataSet.Tables(0)
                 For iRowCount = 0 To .Rows.Count - 1
-                    If .Rows(iRowCount).Item("FlagField1") = DBConnector.YesNoType.lngYes Then
+                    If .Rows(iRowCount).Item("FlagField1") = DBConnector.YesNoType.Yes Then
                         sReturn = .Rows(iRowCount).Item("TextField4")
                         Exit Try
                     End If

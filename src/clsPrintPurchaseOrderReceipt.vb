@@ -88,12 +88,12 @@ Public Class clsPrintPurchaseOrderReceipt
 
 			dtsFormats = typConnection.prmParameters.GetParamDataset("PURCHASE_ORDER_RECEIPT_PRINT_FORMAT", True, False)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFormats)
-				Case TFE_ERROR
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Exit Sub
-				Case TFE_TRUE
+				Case TrueFalseErrorType.True
 					'do nothing
-				Case TFE_FALSE
+				Case TrueFalseErrorType.False
 					_lLastLanguageID = typConnection.chlHandler.Language.CurrentLanguageID
 					_hstPrintFormats = New Hashtable
 
@@ -139,7 +139,7 @@ Public Class clsPrintPurchaseOrderReceipt
 			If _hstPrintFormats Is Nothing Or typConnection.chlHandler.Language.CurrentLanguageID <> _lLastLanguageID Then
 				'Not initialised yet
 				LoadFormats(typConnection)
-				_sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SPT_ParamDescription, "(Cont.)", SearchParam_SortByTypes.SPSB_ParamDescription)
+				_sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Description, "(Cont.)", SearchParam_SortByTypes.Description)
 
 			ElseIf clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "PURCHASE_ORDER_RECEIPT_PRINT_FORMAT", typConnection) Then
 				LoadFormats(typConnection)

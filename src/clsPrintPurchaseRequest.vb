@@ -227,7 +227,7 @@ Public Class clsPrintPurchaseRequest
             End If
             _dicPrintFormats = _dicFormats(sFormatName)
             ' Zero means not yet looked up; the sundry type ID is then cached for all instances.
-            If _lSundryTypeID = 0 Then _lSundryTypeID = typConnection.prmParameters.GetParamID("PURCHASE_REQUEST_TYPE", ParamTypes.ForeignSystemValueDefault, PurchaseRequestType.Sundry, 6)
+            If _lSundryTypeID = 0 Then _lSundryTypeID = typConnection.prmParameters.GetParamID("PURCHASE_REQUEST_TYPE", SearchParam_Types.NumField1, PurchaseRequestType.Sundry, 6)
             Dim bSundryFormat As Boolean = (typPurchaseRequest.RequestTypeID = _lSundryTypeID)
             _dtvLines = clsPurchaseRequestLine.GetPurchaseRequestLines(typPurchaseRequest.ID, bSundryFormat, typConnection, "grdPurchaseRequestProduct")
         Catch ex As Exception
@@ -333,7 +333,7 @@ Public Class clsPrintPurchaseRequest
         Dim stbHeader As New StringBuilder
         Dim sTxt As String = ""
         Dim sDeliveryToAddress As String = ""
-        Dim typUser As New clsUser
+        Dim typUser As New ICS_Security.clsUser
         Dim sUserName As String = ""
         Dim decSectionHeight As New Decimal
         Dim typAddress As cls_Address
@@ -387,7 +387,7 @@ Public Class clsPrintPurchaseRequest
                 stbHeader.Replace("%WEBAddress%", HttpUtility.HtmlEncode(.WebAddress))
 
                 If clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Logistics, typConnection, False) = True Then
-                    Dim typHOBranch As cls_Param = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", 1, "HO_BRANCH")
+                    Dim typHOBranch As cls_Param = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.Code, "HO_BRANCH")
                     If .CompBranch = typHOBranch.TextField1 Then
                         stbHeader.Replace("%BranchDesc%", HttpUtility.HtmlEncode(_sHeadOffice))
                     Else
@@ -428,7 +428,7 @@ Public Class clsPrintPurchaseRequest
         Dim stbHeader As New StringBuilder
         Dim sTxt As String = ""
         Dim sDeliveryToAddress As String = ""
-        Dim typUser As New clsUser
+        Dim typUser As New ICS_Security.clsUser
         Dim sUserName As String = ""
 
         Try

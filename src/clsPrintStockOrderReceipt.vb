@@ -151,7 +151,7 @@ Public Class clsPrintStockOrderReceipt
                 LoadFormats()
                 ' Translated text printed in place of the quantity when a line resumes on a new
                 ' page.
-                _sContinued = _prmParam.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SP_Code, "(Cont.)", ManageParameters.SearchParam_SortByTypes.SP_Desc)
+                _sContinued = _prmParam.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "(Cont.)", ManageParameters.SearchParam_SortByTypes.Description)
             ElseIf clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "PURCHASE_ORDER_RECEIPT_PRINT_FORMAT", _typConnection) Then
                 'Reload formats only if they have been updated. Check if they have been updated since the last time we loaded it to this hashtable
                 LoadFormats()
@@ -311,7 +311,7 @@ Public Class clsPrintStockOrderReceipt
                 _decPageHeight = decDocHeaderheight
             End If
             ' Get Supplier Details
-            objSupplier.GetDetails(_typStockOrder.SupplierID, sSupplierCode, sSupplierName)
+            objSupplier.GetDetails(_typStockOrder.SupplierID, sSupplierCode, sSupplierName, "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
 
             objUser.GetDetails(_typStockOrder.EnteredByID, "", sUserName)
 

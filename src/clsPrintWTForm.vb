@@ -63,7 +63,7 @@ Public Class clsPrintWTForm
         Try
             Dim dstParameters As DataSet = _typConnection.prmParameters.GetParamDataset("WTAX_PRINTFORMAT", True)
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dstParameters)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException)
 
                 Case TrueFalseErrorType.False
@@ -96,8 +96,8 @@ Public Class clsPrintWTForm
             _typDefault_CreditorPayment = New clsDefaultValueVar(typConnection, "CREDITOR_PAYMENT")
 
             ' Val turns a missing or non-numeric default into 0 rather than throwing.
-            Dim lWTaxFormat As Long = Val(_typDefault_CreditorPayment.GetValue("DEF_WTAX_FORMAT"))
-            _typWTaxFormat = clsParamVar.GetClass(typConnection, "WTAX_FORMAT", ReturnTypes.eReturnClassType, lWTaxFormat)
+            Dim lWTaxFormat As Long = Val(_typDefault_CreditorPayment.GetValue("DEF_WTAX_FORMAT", clsDefaultValueVar.EnumReturnValue.DefaultValue))
+            _typWTaxFormat = clsParamVar.GetClass(typConnection, "WTAX_FORMAT", ReturnTypes.ID, lWTaxFormat)
             ' A non-empty TextField1 selects a format-specific template set. For example, "L"
             ' makes the header key "DOCUMENT_HEADER_L". The same suffix is applied to header,
             ' lines and footer.
@@ -163,7 +163,7 @@ Public Class clsPrintWTForm
             _stbCurrentPage.Append(sFooter)
 
             Dim dstCopies As DataSet = _typConnection.prmParameters.GetParamDataset("WTAX_COPYNAMES", True, True)
-            If _typConnection.dbcConnector.DatasetIsEmpty(dstCopies) = TrueFalseErrorType.Error_ Then
+            If _typConnection.dbcConnector.DatasetIsEmpty(dstCopies) = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException)
                 Exit Function
             End If
@@ -467,8 +467,8 @@ Public Class clsPrintWTForm
 
             sPrintLine = GetReportXML("LINE_DETAILS" & _sFormatSuffix, iCurrRowHeight, iPageHeight)
             For Each WTaxLine As cls_FMS_WithholdingTax In _typWTForm.WTLines
-                prmType = clsParamVar.GetClass(_typConnection, "WTAX", ReturnTypes.eReturnClassType, WTaxLine.TaxID)
-                param = clsParamVar.GetClass(_typConnection, "WTAX_TYPE", ReturnTypes.eReturnClassType, prmType.NumField2)
+                prmType = clsParamVar.GetClass(_typConnection, "WTAX", ReturnTypes.ID, WTaxLine.TaxID)
+                param = clsParamVar.GetClass(_typConnection, "WTAX_TYPE", ReturnTypes.ID, prmType.NumField2)
 
                 ' Taxes whose type has ID 0 or NumField1 of 15 are keyed per tax code with an
                 ' "O" prefix, so each prints on its own row. All other taxes are merged by the

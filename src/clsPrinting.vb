@@ -101,7 +101,7 @@ Public Class clsPrinting
 
             Dim dtsTemp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.False
@@ -210,7 +210,7 @@ Public Class clsPrinting
 
             Dim dtsTemp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return Nothing
                 Case TrueFalseErrorType.True

@@ -170,14 +170,14 @@ Public Class clsPrintingFormat_ML
             ' DatasetIsEmpty is three-valued. Fals means "not empty", which here means the row
             ' exists.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException(), _
                                                          vbCritical + vbOKOnly)
                     Return False
-                Case TrueFalseErrorType.Fals
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.Tru
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 

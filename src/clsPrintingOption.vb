@@ -14,7 +14,7 @@ Public Class clsPrintingOption
             ' vbText makes the match case-insensitive, and a count of -1 replaces every
             ' occurrence. So "Invoice %invoiceno%" with "INV-42" gives "Invoice INV-42". On an
             ' exception the source string is returned unchanged.
-            sOut = Replace(sSource, sFind, sReplacement, 1, -1, vbText)
+            sOut = Replace(sSource, sFind, sReplacement, 1, -1, vbTextCompare)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, vbCritical)
         End Try
@@ -73,7 +73,7 @@ Public Class clsPrintingOption
             If clsTestingMode.TestingMode Then
                 ' In testing mode, the TEST_EMAIL_RECEIVER preference is stored alongside the real
                 ' recipients and trimmed. Outside testing mode it stays empty.
-                typEmailSendOptions.TestOnlyEmail = clsParamVar.GetValue(typConnection, "SYS_PREFERENCES", ManageParameters.ReturnTypes.eRt_String, "TEST_EMAIL_RECEIVER", ManageParameters.ReturnTypes.eRt_Call, False, False).Trim()
+                typEmailSendOptions.TestOnlyEmail = clsParamVar.GetValue(typConnection, "SYS_PREFERENCES", ManageParameters.ReturnTypes.Code, "TEST_EMAIL_RECEIVER", ManageParameters.ReturnTypes.Value, False, False).Trim()
 
             End If
             Return True
@@ -148,8 +148,8 @@ Public Class clsPrintingOption
                     With typAssignedPrintingOption.ExportOptions
                         ' Same case-insensitive replace as ReplaceInternalVariable, but without
                         ' its error handling. A failure here ends the whole method in its Catch.
-                        .Filename = Replace(typEmailTemplate.ExportFileInfo.Filename, "%CustomerName%", typInvoice.CustName, 1, -1, vbText)
-                        .Filename = Replace(.Filename, "%InvoiceNo%", typInvoice.InvoiceNo, 1, -1, vbText)
+                        .Filename = Replace(typEmailTemplate.ExportFileInfo.Filename, "%CustomerName%", typInvoice.CustName, 1, -1, vbTextCompare)
+                        .Filename = Replace(.Filename, "%InvoiceNo%", typInvoice.InvoiceNo, 1, -1, vbTextCompare)
                         ' Cleaning runs after the substitutions so that the customer name and
                         ' invoice number inserted into the name pass through it too.
                         .Filename = clsCommonFunctions.GetValidFilename(.Filename, typConnection)
@@ -256,7 +256,7 @@ Public Class clsPrintingOption
                     ' Only the first address returned is used. With an empty list, Receiver stays
                     ' "".
                     If typReceivers.Count > 0 Then
-                        sReceiver = clsEmail.GetReceiverEmailByTypeOrDefault(ReferenceType.CREDITOR, typCreditor.ID, .ReceiverEmailTypeID, typConnection)(0).EmailAddress()
+                        sReceiver = clsEmail.GetReceiverEmailByTypeOrDefault(ReferenceType.CREDITOR, typCreditor.ID, .ReceiverEmailTypeID, typConnection)(0).EmailAddress
                     End If
 
                     With typAssignedPrintingOption.Email
@@ -604,8 +604,8 @@ Public Class clsPrintingOption
                     With typAssignedPrintingOption.ExportOptions
                         ' This file name is built without GetValidFilename, so characters in the
                         ' debtor name or period reach the export file name as they are.
-                        .Filename = Replace(typEmailTemplate.ExportFileInfo.Filename, "%CustomerName%", sDebtorName, 1, -1, vbText)
-                        .Filename = Replace(.Filename, "%GLPeriod%", typGLPeriod.GLPeriod, 1, -1, vbText)
+                        .Filename = Replace(typEmailTemplate.ExportFileInfo.Filename, "%CustomerName%", sDebtorName, 1, -1, vbTextCompare)
+                        .Filename = Replace(.Filename, "%GLPeriod%", typGLPeriod.GLPeriod, 1, -1, vbTextCompare)
                         .Filename = ReplaceInternalVariable(.Filename, "%StatementMonth%", typGLPeriod.PeriodName, typConnection)
                         .FilePath = typEmailTemplate.ExportFileInfo.Path
                         .ShowSaveAsDialogBeforeExport = True
@@ -666,8 +666,8 @@ Public Class clsPrintingOption
                     With typAssignedPrintingOption.ExportOptions
                         ' These replacements match the tokens in any case. The file name is not
                         ' passed through GetValidFilename.
-                        .Filename = Replace(typEmailDocumentTemplate.Filename, "<<CUSTOMERNO>>", sDebtorNo, 1, -1, vbText)
-                        .Filename = Replace(.Filename, "<<STATEMENTMONTH>>", typGLPeriod.GLPeriod, 1, -1, vbText)
+                        .Filename = Replace(typEmailDocumentTemplate.Filename, "<<CUSTOMERNO>>", sDebtorNo, 1, -1, vbTextCompare)
+                        .Filename = Replace(.Filename, "<<STATEMENTMONTH>>", typGLPeriod.GLPeriod, 1, -1, vbTextCompare)
                         .FilePath = typEmailDocumentTemplate.DefaultPath
                         .ShowSaveAsDialogBeforeExport = True
                     End With

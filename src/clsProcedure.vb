@@ -32,7 +32,7 @@ Public Class clsProcedure
             'populates the structure typFML_Procedure with the row lRow from the dataaset dtsDataset
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorInDB
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly)
 
                 Case TrueFalseErrorType.False
@@ -84,7 +84,7 @@ Public Class clsProcedure
             ' This code is copied on the Insert code, so if it is altered in any way, the Insert code must 
             ' be altered to be consistent.
             ' SOURCE CODE COPIED FROM HERE DOWN .........................
-            If (typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Value) Or (typFML_Procedure.Active = DBConnector.YesNoType.Value) Then
+            If (typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Yes) Or (typFML_Procedure.Active = DBConnector.YesNoType.Yes) Then
 
                 ' Find out if the same procedure (based on entry AND INactive status) exists already
                 sSQLCmd = "SELECT TOP 1 ID" & _
@@ -93,14 +93,14 @@ Public Class clsProcedure
 
                 ' NOTE - OK to leave as the negative of the other one for YesNo Type
                 ' Check the default first if it is this entry within the procedure being saved
-                If typFML_Procedure.Active = DBConnector.YesNoType.Value Then
+                If typFML_Procedure.Active = DBConnector.YesNoType.Yes Then
                     ' OK, if this one is being saved as default, then the other procedure must 
                     ' be active else put this back to non-default.
-                    sSQLCmd = sSQLCmd & " AND DefaultEntry = " & DBConnector.YesNoType.Value
+                    sSQLCmd = sSQLCmd & " AND DefaultEntry = " & DBConnector.YesNoType.Yes
                 Else
                     ' If trying to set this one as Active, then the other one must not be default else 
                     ' it won't allow this change to be saved
-                    sSQLCmd = sSQLCmd & " AND Active = " & DBConnector.YesNoType.Value
+                    sSQLCmd = sSQLCmd & " AND Active = " & DBConnector.YesNoType.Yes
                 End If
                 ' Leaving this row out means the lookup only sees the other procedures of the same
                 ' formula, so a row never blocks its own save.
@@ -118,7 +118,7 @@ Public Class clsProcedure
                         ' 0 means a record was returned and should not be the default anymore
                     Case 0
                         ' If we are trying to make this one Inactive, then no worries.
-                        If typFML_Procedure.Active = DBConnector.YesNoType.Not_Value Then
+                        If typFML_Procedure.Active = DBConnector.YesNoType.No Then
                             ' This is reached only when the procedure is default, is being saved
                             ' inactive, and another active procedure exists. The save is refused
                             ' with clsProcedure_2 before any transaction is opened, so nothing is
@@ -131,16 +131,16 @@ Public Class clsProcedure
                         ' below then removes the flag from the others. No saves this one as
                         ' non-default.
                         If typConnection.chlHandler.MLMsg_Handler("clsProcedure_1", MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                            typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Value
+                            typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Yes
                         Else
-                            typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Not_Value
+                            typFML_Procedure.DefaultEntry = DBConnector.YesNoType.No
                         End If
 
                         ' 1 means no record was returned and this one should be or remain default
                     Case 1
                         ' No other default was found, so this one is made default whatever the
                         ' caller set, and the formula keeps a default.
-                        typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Value
+                        typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Yes
                 End Select
             End If
             ' SOURCE CODE COPIED FROM HERE UP .........................
@@ -150,7 +150,7 @@ Public Class clsProcedure
             ' This clears DefaultEntry on every procedure of the formula, this one included. The
             ' UPDATE appended next sets this row back, so the clearing statement must come first
             ' in the batch.
-            If typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Value Then
+            If typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Yes Then
                 sSQLCmd = "UPDATE FML_Procedure SET DefaultEntry = 0 WHERE FormulaID = " & typFML_Procedure.FormulaID & vbNewLine
             End If
             sSQLCmd = sSQLCmd & GetSQL_Update_FML_Procedure(typFML_Procedure, typConnection)
@@ -229,15 +229,15 @@ Public Class clsProcedure
 
                     ' 1 means no record was returned and this one should be or remain default
                 Case 1
-                    typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Value
+                    typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Yes
 
                 ' Any other result means at least one procedure already exists for the formula; a
                 ' database error has already returned above.
                 Case Else
                     If typConnection.chlHandler.MLMsg_Handler("clsProcedure_1", MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                        typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Value
+                        typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Yes
                     Else
-                        typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Not_Value
+                        typFML_Procedure.DefaultEntry = DBConnector.YesNoType.No
                     End If
             End Select
             ' SOURCE CODE COPIED FROM HERE UP .........................
@@ -247,7 +247,7 @@ Public Class clsProcedure
             ' with The default being deleted.  This will be the latest one as required.
             sSQLCmd = "DECLARE @IssueNo AS Int " & vbNewLine
 
-            If typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Value Then
+            If typFML_Procedure.DefaultEntry = DBConnector.YesNoType.Yes Then
                 sSQLCmd = sSQLCmd & "UPDATE FML_Procedure SET DefaultEntry = 0 WHERE FormulaID = " & typFML_Procedure.FormulaID & vbNewLine
             End If
             ' @IssueNo is worked out in the same batch as the insert, from the rows already stored
@@ -305,7 +305,7 @@ Public Class clsProcedure
 
     Public Shared Function GetSQL_Insert_FML_Procedure(ByVal typFML_Procedure As cls_FML_Procedure, _
                                                        ByVal sIssueNoSQL As String, _
-                                                       ByVal typConnection As DBConnector.clsConnectionVars) As String
+                                                       ByVal typConnection As clsConnectionVars) As String
 
         'Builds the SQL to insert the values in typFML_Procedure
         Dim sSQLCmd As String = ""
@@ -359,7 +359,7 @@ Public Class clsProcedure
     ''' the same EXEC LogCriticalError text as the insert builder.
     ''' </summary>
     Public Shared Function GetSQL_Update_FML_Procedure(ByVal typFML_Procedure As cls_FML_Procedure, _
-                                                       ByVal typConnection As DBConnector.clsConnectionVars) As String
+                                                       ByVal typConnection As clsConnectionVars) As String
 
         'Builds the SQL to update the record with the values in typFML_Procedure
         Dim sSQLCmd As String = ""
@@ -399,7 +399,7 @@ Public Class clsProcedure
     ''' Deletes only the header row; procedure lines and finished products are not part of this
     ''' statement.
     ''' </summary>
-    Public Shared Function GetSQL_Delete_FML_Procedure(ByVal typFML_Procedure As cls_FML_Procedure, ByVal typConnection As DBConnector.clsConnectionVars) As String
+    Public Shared Function GetSQL_Delete_FML_Procedure(ByVal typFML_Procedure As cls_FML_Procedure, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQLCmd As String = ""
         Try
@@ -422,7 +422,7 @@ Public Class clsProcedure
     ''' sCondition is appended as it is after the FROM, for example " WHERE [ID] = 5". It must be a
     ''' complete clause, and an empty string selects every procedure.
     ''' </summary>
-    Public Shared Function GetSQL_FML_Procedure(ByVal typConnection As DBConnector.clsConnectionVars, _
+    Public Shared Function GetSQL_FML_Procedure(ByVal typConnection As clsConnectionVars, _
                                                 Optional ByVal sCondition As String = "") As String
 
         Dim sSQLCmd As String = ""
@@ -507,14 +507,14 @@ Public Class clsProcedure
             Else
                 ' Without bCopyExistDefault the copy is always made default. Nothing in this
                 ' statement clears DefaultEntry on the other procedures of lFormulaID.
-                sSQLCmd = sSQLCmd & ", " & CInt(YesNoType.Value)
+                sSQLCmd = sSQLCmd & ", " & CInt(YesNoType.Yes)
             End If
             sSQLCmd = sSQLCmd & ", @IssueNo "
             sSQLCmd = sSQLCmd & ", [WarehouseID] "
             sSQLCmd = sSQLCmd & ", [FGWarehouseID] "
             sSQLCmd = sSQLCmd & ", [Notes] "
             sSQLCmd = sSQLCmd & ", " & typConnection.dbcConnector.Date2SQL(Today)
-            sSQLCmd = sSQLCmd & ", " & CInt(YesNoType.Value)
+            sSQLCmd = sSQLCmd & ", " & CInt(YesNoType.Yes)
             sSQLCmd = sSQLCmd & ", [Hours] "
             sSQLCmd = sSQLCmd & ", [OverheadHours] "
             sSQLCmd = sSQLCmd & ", " & typConnection.chlHandler.UserID
@@ -530,7 +530,7 @@ Public Class clsProcedure
 
     ' Copy the existing procedure.  
     Public Shared Function CopyProcedure(ByVal typFormula As cls_FML_Formula, _
-                                         ByVal typConnection As DBConnector.clsConnectionVars) As Boolean
+                                         ByVal typConnection As clsConnectionVars) As Boolean
 
         ' _ExistProcedureID decides what is copied. 0 copies nothing and returns True. -1 copies
         ' every active procedure of the formula _OriginalID. Any other value copies that single
@@ -565,10 +565,10 @@ Public Class clsProcedure
                                     "WHERE FormulaID = " & typFormula._OriginalID
 
                 ' Has to be active (even when it is not being used)
-                sSQLCmd = sSQLCmd & " AND FML_Procedure.Active = " & CInt(YesNoType.Value)
+                sSQLCmd = sSQLCmd & " AND FML_Procedure.Active = " & CInt(YesNoType.Yes)
                 Dim dtsRecord As DataSet = typConnection.dbcConnector.GetDataSet(sSQLCmd)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsRecord)
-                    Case TrueFalseErrorType.ErrorInDB
+                    Case TrueFalseErrorType.Error
                         Return False
 
                     Case Else
@@ -754,7 +754,7 @@ Public Class clsProcedure
     ''' </summary>
     Public Shared Function MakeProcedureDefault(ByVal lProcedureID As Long, _
                                                 ByVal lFormulaID As Long, _
-                                                ByVal typConnection As DBConnector.clsConnectionVars) As Boolean
+                                                ByVal typConnection As clsConnectionVars) As Boolean
         Dim bOK As Boolean
 
         Try
@@ -765,12 +765,12 @@ Public Class clsProcedure
             sSQLCmd = " SELECT Active FROM FML_Procedure WHERE ID = " & lProcedureID
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQLCmd)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorInDB
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly)
                     Return False
 
                 Case TrueFalseErrorType.False
-                    If dtsDataset.Tables(0).Rows(0).Item("Active") = YesNoType.Not_Value Then
+                    If dtsDataset.Tables(0).Rows(0).Item("Active") = YesNoType.No Then
                         typConnection.chlHandler.MLMsg_Handler("clsProcedure_3", MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly)
                         Return False
                     End If
@@ -811,17 +811,17 @@ Public Class clsProcedure
 
             If bActive Then
                 ' Can never be default as well.
-                YorN = YesNoType.Value
+                YorN = YesNoType.Yes
             Else
-                YorN = YesNoType.Not_Value
+                YorN = YesNoType.No
                 'Note: If we deleted the default one, then check to see if there is another active one
                 'else we'd loose the default procedure. If not, it is perfectly OK though to delete the default.
-                If CInt(iDefaultEntry) = YesNoType.Value Then
+                If CInt(iDefaultEntry) = YesNoType.Yes Then
                     sSQLCmd = "SELECT TOP 1 ID" & _
                               " FROM FML_Procedure" & _
                               " WHERE FormulaID = " & lFormulaID
 
-                    sSQLCmd = sSQLCmd & " AND Active = " & YesNoType.Value
+                    sSQLCmd = sSQLCmd & " AND Active = " & YesNoType.Yes
                     sSQLCmd = sSQLCmd & " AND ID <> " & lProcedureID
                     dtsDataset = typConnection.dbcConnector.GetDataSet(sSQLCmd)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
@@ -866,7 +866,7 @@ Public Class clsProcedure
 
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQLCmd)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorInDB
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                     Return 0
                 Case Else
@@ -884,7 +884,7 @@ Public Class clsProcedure
 
     ' Update the current procedure to inactive
     Public Shared Function MakeOldInactive(ByVal typProcedure As cls_FML_Procedure, _
-                                           ByVal typConnection As DBConnector.clsConnectionVars) As Boolean
+                                           ByVal typConnection As clsConnectionVars) As Boolean
         Dim bOK As Boolean
 
         Try
@@ -892,7 +892,7 @@ Public Class clsProcedure
 
             ' _OriginalID is set only by a full GetFML_Procedure load. InsertFML_Procedure calls
             ' this between BeginTransaction and the commit.
-            sSQLCmd = " UPDATE FML_Procedure SET Active = " & CStr(YesNoType.Not_Value)
+            sSQLCmd = " UPDATE FML_Procedure SET Active = " & CStr(YesNoType.No)
             sSQLCmd = sSQLCmd & " WHERE ID = " & typProcedure._OriginalID
             bOK = typConnection.dbcConnector.ExecTransaction(sSQLCmd)
 
@@ -959,7 +959,7 @@ Public Class clsProcedure
 
             Dim dtsDataset = chlHandler.DatabaseObject.GetDataSet(sSQLCmd)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorInDB
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly)
                     Return False
                 Case TrueFalseErrorType.True

@@ -24,7 +24,7 @@ Public Class clsProcedureFinProduct
             ' ErrorDetected falls through silently, and the caller gets the blank object.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.BooleanValue
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' lRow defaults to 0, so only the first row is read. A row index past the
                     ' end throws, and the Catch below handles it.
@@ -43,7 +43,7 @@ Public Class clsProcedureFinProduct
 
                     End With
 
-                Case DBConnector.TrueFalseErrorType.ErrorDetected
+                Case DBConnector.TrueFalseErrorType.Error
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select

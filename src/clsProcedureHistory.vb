@@ -7,8 +7,8 @@ Public Class clsProcedureHistory
 			' An empty result falls through with no assignment, so the caller gets a new
 			' cls_FML_ProcedureHistory with default values rather than Nothing.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.TRUEVALUE
-				Case DBConnector.TrueFalseErrorType.FALSEVALUE
+				Case DBConnector.TrueFalseErrorType.True
+				Case DBConnector.TrueFalseErrorType.False
 					' lRow must index an existing row; out of range throws and is reported by the
 					' Catch.
 					With dtsDataset.Tables(0).Rows(lRow)
@@ -21,7 +21,7 @@ Public Class clsProcedureHistory
 						typFML_ProcedureHistory.UserID = .Item("UserID")
 						typFML_ProcedureHistory.ProcedureID = .Item("ProcedureID")
 					End With
-				Case DBConnector.TrueFalseErrorType.ERRORVALUE
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 			End Select
 		Catch ex As Exception

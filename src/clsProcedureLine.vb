@@ -311,7 +311,7 @@ Public Class clsProcedureLine
 
             dstAny = typConnection.dbcConnector.GetDataSet(sSQL)
             eReturnCode = typConnection.dbcConnector.DatasetIsEmpty(dstAny)
-            If eReturnCode = DBConnector.TrueFalseErrorType.CriticalError Then
+            If eReturnCode = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(
                 System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 GoTo errexit
@@ -348,7 +348,7 @@ errexit:
             Dim dstAny As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim eReturnCode = typConnection.dbcConnector.DatasetIsEmpty(dstAny)
 
-            If eReturnCode = DBConnector.TrueFalseErrorType.CriticalError Then
+            If eReturnCode = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(
                 System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 GoTo errexit

@@ -22,7 +22,7 @@ Public Class clsProdAltUOM
     'Returns:           Exists True/False 
     'Date of Creation:  17 March 2005
     '----------------------------------------------------------------------------------------
-    'output TrueFalseErrorType.true : record exists
+    'output TrueFalseErrorType.True : record exists
     '       TrueFalseErrorType.False : record not found
     '       TrueFalseErrorType.Error : error occurred
     'remarks none
@@ -1326,7 +1326,7 @@ Public Class clsProdAltUOM
             ' active ones. The code search has no product or principal filter.
             If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL &= " WHERE [ProdAltUOM].[ID] = " & lID
-            ElseIf eSearch = AdvancedTextBox.eSearchField.iCode Then
+            ElseIf eSearch = AdvancedTextBox.eSearchField.Code Then
                 sSQL &= " ) AS ProdAltUOMs "
                 sSQL &= " WHERE Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 sSQL &= " AND Active = " & YesNoType.Yes

@@ -349,7 +349,7 @@ Public Class clsProdKitProd
             dtsProduct = typConnection.dbcConnector.GetDataSet(sSQL)
             ' SUM over no matching lines returns one row holding NULL, not an empty set. The
             ' IsDBNull test keeps the result at 0 in that case.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsProduct) = TrueFalseErrorType.No AndAlso Not IsDBNull(dtsProduct.Tables(0).Rows(0).Item(0)) Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsProduct) = TrueFalseErrorType.False AndAlso Not IsDBNull(dtsProduct.Tables(0).Rows(0).Item(0)) Then
                 GetProdKitProd_TotalComponentQty = dtsProduct.Tables(0).Rows(0).Item(0)
             End If
 
@@ -457,7 +457,7 @@ Public Class clsProdKitProd
 
             ' An Error result is reported. An empty dataset gives an empty list without a report.
             If tfQuery <> TrueFalseErrorType.Error Then
-                If tfQuery = TrueFalseErrorType.No Then
+                If tfQuery = TrueFalseErrorType.False Then
                     For Each dtrRecord As DataRow In dtsDataset.Tables(0).Rows
                         Dim typKitProd As New cls_ProdKitProd
                         With typKitProd
@@ -512,16 +512,16 @@ Public Class clsProdKitProd
 
             Dim tfQuery As TrueFalseErrorType
             tfQuery = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If tfQuery = TrueFalseErrorType.No Then
+            If tfQuery = TrueFalseErrorType.False Then
                 For lRow As Integer = 0 To dtsDataset.Tables(0).Rows.Count - 1
                     ' The array grows by one element per row, and Preserve keeps the entries
                     ' already filled.
                     ReDim Preserve Populate_ProdKitProd(lRow)
-                    Populate_ProdKitProd(lRow) = clsProdKitProd.Populate_ProdKitProd(CLng(lRow), dtsDataset, typConnection)
+                    Populate_ProdKitProd.SetValue(clsProdKitProd.Populate_ProdKitProd(CLng(lRow), dtsDataset, typConnection), lRow)
                     ' A positive lProductID replaces the ProductID read from the row; 0 or less
                     ' keeps the stored value.
                     If lProductID > 0 Then
-                        Populate_ProdKitProd(lRow).ProductID = lProductID
+                        Populate_ProdKitProd.ElementAt(lRow).ProductID = lProductID
                     End If
                 Next
             End If
@@ -558,7 +558,7 @@ Public Class clsProdKitProd
             ' Is there any records in the dataset?
             tfQuery = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             If tfQuery <> TrueFalseErrorType.Error Then
-                If tfQuery = TrueFalseErrorType.No Then
+                If tfQuery = TrueFalseErrorType.False Then
                     Dim dtrGiven As DataRow
                     ' lRow must lie within the table's rows. An out-of-range or over-Int32 value
                     ' throws, and the Catch returns the blank record.

@@ -423,7 +423,7 @@ Public Class clsProdWHBatchBinReceipt
                                                     '- Add the number of items in the reversal to reflect the size of the original despatch.
                                                     typBinReceipt.ReceiptDate = drwRow.Item("ReceiptDate")
                                                     typBinReceipt.ReferenceTypeID = clsParamVar.GetID(typConnection, "STOCK_TRANSACTION_TYPE",
-                                                                                                      StockTransType.REVERSEDESPATCH, ReturnTypes.NUMERIC_VALUE, False)
+                                                                                                      StockTransType.REVERSEDESPATCH, ReturnTypes.NumField1, False)
                                                     '- Transaction Qty is positive.
                                                     typBinReceipt.SOHQty = drwRow.Item("Quantity")
                                                     bResult = SaveProdWHBatchBinReceipt(typBinReceipt, typTransaction, typConnection)
@@ -463,7 +463,7 @@ Public Class clsProdWHBatchBinReceipt
                     typBinReceipt.ReceiptDate = typTransaction.DocumentDate
                     typBinReceipt.ReferenceID = typTransaction.ReferenceID
                     typBinReceipt.ReferenceDetailLineID = typTransaction.ReferenceDetailLineID
-                    typBinReceipt.ReferenceTypeID = clsParamVar.GetID(typConnection, "STOCK_TRANSACTION_TYPE", typTransaction.TransactionType, ReturnTypes.NUMERIC_VALUE, False)
+                    typBinReceipt.ReferenceTypeID = clsParamVar.GetID(typConnection, "STOCK_TRANSACTION_TYPE", typTransaction.TransactionType, ReturnTypes.NumField1, False)
                     bResult = SaveProdWHBatchBinReceipt(typBinReceipt, typTransaction, typConnection)
             End Select
 
@@ -597,7 +597,7 @@ Public Class clsProdWHBatchBinReceipt
                 Case StockTransType.STOCKRECEIPT
                     sCondition = "WHERE ProdWHBatchBinID = " & typProdWHBatchBin.ID & " AND ReferenceID = " & typTransaction.ReferenceID
                     sCondition &= " AND ReferenceTypeID = " & clsParamVar.GetID(typConnection, "STOCK_TRANSACTION_TYPE",
-                                                                                typTransaction.TransactionType, ReturnTypes.NUMERIC_VALUE, False)
+                                                                                typTransaction.TransactionType, ReturnTypes.NumField1, False)
                     sSQL = GetSQL_WMS_ProdWHBatchBinReceipt(typConnection, sCondition)
                     dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
@@ -736,7 +736,7 @@ Public Class clsProdWHBatchBinReceipt
                 typBinReceipt.NegativeReceiptFlag = YesNoType.Yes
                 typBinReceipt.ReceiptDate = Today
                 typBinReceipt.ReferenceTypeID = clsParamVar.GetID(typConnection, "STOCK_TRANSACTION_TYPE",
-                                                                  StockTransType.STOCKDESPATCH, ReturnTypes.NUMERIC_VALUE, False)
+                                                                  StockTransType.STOCKDESPATCH, ReturnTypes.NumField1, False)
                 typBinReceipt.SOHQty = decRemaining * -1
                 decRemaining = 0
                 lstBinReceipts.Add(typBinReceipt)

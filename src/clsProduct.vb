@@ -129,7 +129,7 @@ Public Class clsProduct
 
                     ' Kit lines are written only while the product is flagged as a kit. Clearing
                     ' the flag leaves existing kit rows as they are.
-                    If .IsKitProduct = DBConnector.YesNoType.YES Then
+                    If .IsKitProduct = DBConnector.YesNoType.Yes Then
                         For lCount = 0 To .KitProducts.Length - 1
                             ' Lines with neither a KitProductID nor an ID are new blank rows and
                             ' are skipped.
@@ -245,7 +245,7 @@ Public Class clsProduct
             Dim sSQL As String = ""
             ' The formula is read before its flag is cleared, so its lines are known.
             typFormula = clsFormula.GetFML_Formula(typProduct.FormulaID, typConnection, False, False)
-            sSQL = "UPDATE FML_Formula SET IsPrototypeFlag = " & YesNoType.NO &
+            sSQL = "UPDATE FML_Formula SET IsPrototypeFlag = " & YesNoType.No &
                   " WHERE ID = " & typProduct.FormulaID
             bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
             If bReturn = False Then Return bReturn
@@ -253,10 +253,10 @@ Public Class clsProduct
             For lCount As Integer = 0 To typFormula.FormulaLines.Count - 1
                 ' Lines with no product are skipped, together with any formula they reference.
                 If typFormula.FormulaLines(lCount).ProductID > 0 Then
-                    sSQL = "UPDATE Product SET IsPrototypeFlag = " & YesNoType.NO &
+                    sSQL = "UPDATE Product SET IsPrototypeFlag = " & YesNoType.No &
                          " WHERE ID = " & typFormula.FormulaLines(lCount).ProductID
                     If typFormula.FormulaLines(lCount).OtherFormulaID > 0 Then
-                        sSQL = sSQL & "UPDATE FML_Formula SET IsPrototypeFlag = " & YesNoType.NO &
+                        sSQL = sSQL & "UPDATE FML_Formula SET IsPrototypeFlag = " & YesNoType.No &
                              " WHERE ID = " & typFormula.FormulaLines(lCount).OtherFormulaID
                     End If
                     bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
@@ -299,8 +299,8 @@ Public Class clsProduct
             typWMSProduct = CType(typProduct.Clone, cls_Product)
             typWMSProduct.ID = typProduct.WMSProductID
             typWMSProduct.PrincipalID = typPrincipal.ID
-            typWMSProduct.BuyItem = DBConnector.YesNoType.YES
-            typWMSProduct.MakeItem = DBConnector.YesNoType.NO
+            typWMSProduct.BuyItem = DBConnector.YesNoType.Yes
+            typWMSProduct.MakeItem = DBConnector.YesNoType.No
             typWMSProduct.WMSProductID = 0
             typWMSProduct.AlternateProducts = New cls_ProdAltProd() {}
             ' Alternate products are matched by code: each IMS alternate's code is looked up, and
@@ -377,7 +377,7 @@ Public Class clsProduct
 
             ' The FileMaker ID is auto-numbered only when the PRODUCT default SHOW_FILEMAKERID
             ' equals the numeric value configured for Yes.
-            bSowFileMakerID = Val(typProductDefaults.GetValue("SHOW_FILEMAKERID", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YES, ManageParameters.ReturnTypes.NumField1)
+            bSowFileMakerID = Val(typProductDefaults.GetValue("SHOW_FILEMAKERID", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.NumField1)
 
             With typProduct
                 Dim sParamID As String = "@@ProductID"
@@ -397,7 +397,7 @@ Public Class clsProduct
                     cAUTO_NUMBER = _
                         clsParamVar.GetClass(typConnection, _
                                              "AUTO_NUMBER", _
-                                             ManageParameters.ReturnTypes.Number, _
+                                             ManageParameters.ReturnTypes.Code, _
                                              "PRODUCT", _
                                              False)
 
@@ -501,7 +501,7 @@ Public Class clsProduct
 
                 ' Kit lines are inserted one statement at a time after being stamped with the new
                 ' ID; the first failure stops the loop.
-                If bReturn And .IsKitProduct = DBConnector.YesNoType.YES Then
+                If bReturn And .IsKitProduct = DBConnector.YesNoType.Yes Then
                     For Each kitProduct As cls_ProdKitProd In .KitProducts
                         kitProduct.ProductID = typProduct.ID
                         sSQL = clsProdKitProd.GetSQL_Insert_ProdKitProd(kitProduct, typConnection)
@@ -580,8 +580,8 @@ Public Class clsProduct
             ' ID 0 makes the nested InsertProduct create a new row.
             typWMSProduct.ID = 0
             typWMSProduct.PrincipalID = typPrincipal.ID
-            typWMSProduct.BuyItem = DBConnector.YesNoType.YES
-            typWMSProduct.MakeItem = DBConnector.YesNoType.NO
+            typWMSProduct.BuyItem = DBConnector.YesNoType.Yes
+            typWMSProduct.MakeItem = DBConnector.YesNoType.No
             typWMSProduct.AlternateProducts = New cls_ProdAltProd() {}
             For Each typAltProd As cls_ProdAltProd In typProduct.AlternateProducts
                 sSQL = ""
@@ -675,7 +675,7 @@ Public Class clsProduct
             Dim typCurrentProductDefaults As New clsDefaultValueVar(typConnection, "Product")
             ' Custom fields are loaded only when the PRODUCT default USE_PRODUCT_CUSTOM_FIELDS is
             ' Yes.
-            If typCurrentProductDefaults.GetValue_DefaultValue("USE_PRODUCT_CUSTOM_FIELDS") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YES, ManageParameters.ReturnTypes.NumField1) Then
+            If typCurrentProductDefaults.GetValue_DefaultValue("USE_PRODUCT_CUSTOM_FIELDS") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.NumField1) Then
                 Call PopulateCustomFields(typConnection, typProduct)
             End If
 
@@ -741,7 +741,7 @@ Public Class clsProduct
 
             Dim typCurrentProductDefaults As New clsDefaultValueVar(typConnection, "Product")
             ' The default is read once for the whole list rather than once per product.
-            Dim bUseCustomFields As Boolean = (typCurrentProductDefaults.GetValue_DefaultValue("USE_PRODUCT_CUSTOM_FIELDS") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YES, ManageParameters.ReturnTypes.NumField1))
+            Dim bUseCustomFields As Boolean = (typCurrentProductDefaults.GetValue_DefaultValue("USE_PRODUCT_CUSTOM_FIELDS") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.NumField1))
 
             For Each typProduct As cls_Product In arProducts
                 If bUseCustomFields Then
@@ -843,15 +843,15 @@ Public Class clsProduct
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' An error answers False, the same as no match.
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -878,15 +878,15 @@ Public Class clsProduct
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return 0
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     ' A duplicate code under one principal returns the first row's ID.
                     Return dtsData.Tables(0).Rows(0)("ID")
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
             End Select
 
         Catch ex As Exception
@@ -1061,11 +1061,11 @@ Public Class clsProduct
             Dim dbConnection As DBConnector.iDatabaseInterface = typConnection.dbcConnector
             Dim chlHandler As CentralHandlerLibrary.Handler = typConnection.chlHandler
             Select Case dbConnection.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, dbConnection.GetErrorException, MsgBoxStyle.Critical)
                     Return arProducts
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     For Each drData As System.Data.DataRow In dtsDataset.Tables(0).Rows
                         Dim typProduct As New cls_Product
                         With typProduct
@@ -1220,7 +1220,7 @@ Public Class clsProduct
                         arProducts.Add(typProduct)
                     Next
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
             End Select
 
         Catch ex As Exception
@@ -2038,9 +2038,9 @@ Public Class clsProduct
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     Dim iCount As Integer
                     ' An aggregate without GROUP BY returns one row even when no WMS_ProdWH row
                     ' matches, with NULL sums. These are zeroed so callers can read every column
@@ -2050,7 +2050,7 @@ Public Class clsProduct
                             dtsData.Tables(0).Rows(0)(iCount) = 0
                         End If
                     Next
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
                     'Nothing
             End Select
 
@@ -2074,11 +2074,11 @@ Public Class clsProduct
             Dim dtsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     lUOM_ID = dtsData.Tables(0).Rows(0)("SOH_UOMID")
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
             End Select
 
         Catch ex As Exception
@@ -2100,11 +2100,11 @@ Public Class clsProduct
             Dim dtsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     lUOM_ID = dtsData.Tables(0).Rows(0)("Sales_UOMID")
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
             End Select
 
         Catch ex As Exception
@@ -2126,11 +2126,11 @@ Public Class clsProduct
             Dim dtsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     lTraceability = dtsData.Tables(0).Rows(0)("TraceabilityID")
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
             End Select
 
         Catch ex As Exception
@@ -2150,11 +2150,11 @@ Public Class clsProduct
             Dim dtsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     lUOM_ID = dtsData.Tables(0).Rows(0)("ProductGroupID")
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
             End Select
 
         Catch ex As Exception
@@ -2177,10 +2177,10 @@ Public Class clsProduct
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     drData = dtsData.Tables(0).Rows(0)
                     If Not (IsDBNull(drData("ProductImage"))) Then
                         imgReturn = clsImages.BytesToImage(CType(drData("ProductImage"), Byte()), typConnection)
@@ -2188,7 +2188,7 @@ Public Class clsProduct
                         imgReturn = Nothing
                     End If
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
 
             End Select
 
@@ -2252,15 +2252,15 @@ Public Class clsProduct
                 If (Not IsNothing(chlHandler.SecurityObject) AndAlso
                         Not chlHandler.SecurityObject.Permission("mnuProduct_EditPrototype")) OrElse
                                                                     _bSuppressPrototypes Then
-                    sSQL = sSQL & " WHERE      [Product].[IsPrototypeFlag] = " & DBConnector.YesNoType.NO
+                    sSQL = sSQL & " WHERE      [Product].[IsPrototypeFlag] = " & DBConnector.YesNoType.No
                 End If
 
                 sSQL = sSQL & " ) As [Product] "
                 sSQL = sSQL & " WHERE "
                 Select Case eSearch
-                    Case eSearchField.Code_Field
+                    Case eSearchField.Code
                         sSQL = sSQL & " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.Description_Field
+                    Case eSearchField.Description
                         sSQL = sSQL & " LongDescription = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
                 ' Only active products resolve by code or description.
@@ -2288,16 +2288,16 @@ Public Class clsProduct
                     Select Case Val(sSearch2)
 
                         Case CInt(clsProcedureVar.PRODUCT_TO_SHOW.NON_INVENTORY_ITEMS)
-                            sCriteria = " NonInventoryItem = " & DBConnector.YesNoType.NO
+                            sCriteria = " NonInventoryItem = " & DBConnector.YesNoType.No
 
                         Case CInt(clsProcedureVar.PRODUCT_TO_SHOW.MAKE_ITEMS)
-                            sCriteria = " MakeItem = " & DBConnector.YesNoType.YES
+                            sCriteria = " MakeItem = " & DBConnector.YesNoType.Yes
 
                         Case CInt(clsProcedureVar.PRODUCT_TO_SHOW.BUY_ITEMS)
-                            sCriteria = " BuyItem = " & DBConnector.YesNoType.YES
+                            sCriteria = " BuyItem = " & DBConnector.YesNoType.Yes
 
                         Case CInt(clsProcedureVar.PRODUCT_TO_SHOW.NON_SALEABLE_ITEMS)
-                            sCriteria = " NonSaleableItem = " & DBConnector.YesNoType.NO
+                            sCriteria = " NonSaleableItem = " & DBConnector.YesNoType.No
 
                         Case Else
                             sCriteria = ""
@@ -2313,17 +2313,17 @@ Public Class clsProduct
                 End If
 
                 If KitProductsOnly Then
-                    sSQL = sSQL & " AND IsKitProduct = " & DBConnector.YesNoType.YES
+                    sSQL = sSQL & " AND IsKitProduct = " & DBConnector.YesNoType.Yes
                 End If
 
             End If
 
             Dim dtsData As System.Data.DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     ' More than one row returns False so the caller can offer the full list. No
                     ' row also returns False.
                     If dtsData.Tables(0).Rows.Count > 1 Then
@@ -2338,7 +2338,7 @@ Public Class clsProduct
 
                     End If
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
                     ' No Data
             End Select
 
@@ -2608,10 +2608,10 @@ Public Class clsProduct
             Dim dtsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     lFormulaCount = 0
                     For iCount As Integer = 0 To dtsData.Tables(0).Rows.Count - 1
                         lFormulaCount = lFormulaCount + 1
@@ -2622,7 +2622,7 @@ Public Class clsProduct
                         End If
                     Next
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
                     'Nothing for now
             End Select
 
@@ -2637,11 +2637,11 @@ Public Class clsProduct
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     typConnection.dbcConnector.ClearErrorException()
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     lIncludedCount = 0
                     For iCount As Integer = 0 To dtsData.Tables(0).Rows.Count - 1
                         lIncludedCount = lIncludedCount + 1
@@ -2652,7 +2652,7 @@ Public Class clsProduct
                         End If
                     Next
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
                     'Nothing for now
             End Select
 
@@ -2701,10 +2701,10 @@ Public Class clsProduct
             Dim dtsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     lBatchCardCount = dtsData.Tables(0).Rows.Count
                     For iCount As Integer = 0 To dtsData.Tables(0).Rows.Count - 1
                         ReDim Preserve alTopLevelAffectedIDs(UBound(alTopLevelAffectedIDs) + 1)
@@ -2716,7 +2716,7 @@ Public Class clsProduct
                         End If
                     Next
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
                     ' Nothing for now
             End Select
 
@@ -2730,11 +2730,11 @@ Public Class clsProduct
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     typConnection.dbcConnector.ClearErrorException()
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     lIncludedCount = dtsData.Tables(0).Rows.Count
                     For iCount As Integer = 0 To dtsData.Tables(0).Rows.Count - 1
                         ReDim Preserve alIncludedAffectedIDs(UBound(alIncludedAffectedIDs) + 1)
@@ -2744,7 +2744,7 @@ Public Class clsProduct
                         End If
                     Next
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
                     'Nothing for now
             End Select
 
@@ -2794,15 +2794,15 @@ Public Class clsProduct
                 dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                    Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                    Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                    Case DBConnector.TrueFalseErrorType.False
                         drData = dtsData.Tables(0).Rows(0)
                         lNoOfIntervals = CInt(drData("ShelfLifeInterval"))
                         lIntervalUOM = CLng(drData("ShelfLifeIntervalID"))
 
-                    Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                    Case DBConnector.TrueFalseErrorType.True
 
                 End Select
             End If
@@ -2846,7 +2846,7 @@ Public Class clsProduct
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Case Else
@@ -2918,15 +2918,15 @@ Public Class clsProduct
             Dim dtsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' An error is reported as linked, the same as a match.
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.TRUE_STATE
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -2952,12 +2952,12 @@ Public Class clsProduct
             Dim dtsData As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ERROR_STATE
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' An error answers True, the same as a match.
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.FALSE_STATE
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
                 Case Else

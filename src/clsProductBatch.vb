@@ -13,7 +13,7 @@ Public Class clsProductBatch
         Dim typWMS_ProductBatch As New cls_WMS_ProductBatch
         Try
             Dim dbtTrueFalse As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If dbtTrueFalse <> DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If dbtTrueFalse <> DBConnector.TrueFalseErrorType.Error Then
                 If dbtTrueFalse = DBConnector.TrueFalseErrorType.False Then
                     Dim drwTableRow As DataRow = dtsDataset.Tables(0).Rows(iRow)
                     typWMS_ProductBatch.ID = CLng(drwTableRow.Item("ID"))
@@ -360,7 +360,7 @@ Public Class clsProductBatch
             sSearchClause = " WHERE DocumentType = " & eDocType & " AND DocumentID = " & lDocumentID
             sSQL = GetSQL_WMS_ProductBatch(typConnection, sSearchClause)
             GetDocumentBatches = typConnection.dbcConnector.GetDataSet(sSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(GetDocumentBatches) <> DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(GetDocumentBatches) <> DBConnector.TrueFalseErrorType.Error Then
                 gcmlFunction.SetDefault(GetDocumentBatches, "")
             End If
         Catch ex As Exception
@@ -382,18 +382,18 @@ Public Class clsProductBatch
             typCurrentLine = New cls_CustomerOrderLine
             ' Only batches recorded against customer order documents with this order's ID are
             ' loaded.
-            sSearchClause = " WHERE DocumentType = " & ReferenceType.Order & " AND DocumentID = " & typCustomerOrder.ID
+            sSearchClause = " WHERE DocumentType = " & ReferenceType.CUSTOMERORDER & " AND DocumentID = " & typCustomerOrder.ID
             sSQL = GetSQL_WMS_ProductBatch(typConnection, sSearchClause)
             dataDocBatches = typConnection.dbcConnector.GetDataSet(sSQL)
             ' SetDefault runs only on a dataset that was read without error. The same check is
             ' repeated below to choose the branch.
-            If typConnection.dbcConnector.DatasetIsEmpty(dataDocBatches) <> DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dataDocBatches) <> DBConnector.TrueFalseErrorType.Error Then
                 gcmlFunction.SetDefault(dataDocBatches, "")
             End If
 
             ' An empty result (True) falls through to Return True without attaching any batch.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dataDocBatches)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False

@@ -1,5 +1,5 @@
 Imports CentralHandlerLibrary.Handler
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' This class contains the properties and methods for retrieving a Product Bin Class.
@@ -16,10 +16,10 @@ Public Class clsProductBinClass
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Error_Occurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return New cls_ProductBinClass
-                Case DBConnector.TrueFalseErrorType.True_Condition
+                Case DBConnector.TrueFalseErrorType.True
                     Return New cls_ProductBinClass
             End Select
 

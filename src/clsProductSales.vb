@@ -112,11 +112,11 @@ Public Class clsProductSales
             Dim typDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(typDataset)
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.NotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     With typDataset.Tables(0)
                         ' Only the first row is read, matching the single grouped row. A NULL sum
                         ' becomes an empty string and Val turns it into 0.

@@ -299,7 +299,7 @@ Public Class clsProductStyle
             ' A code is generated only when the style has no code and auto-generation is switched
             ' on. A typed code is always kept.
             If typProductStyle.Code = "" And bAutoGenerateProductCode Then
-                Dim typParam As cls_Param = clsParamVar.GetClass(typConnection, "AUTO_NUMBER", ReturnTypes.iCode, "PRODUCT", False)
+                Dim typParam As cls_Param = clsParamVar.GetClass(typConnection, "AUTO_NUMBER", ReturnTypes.Code, "PRODUCT", False)
                 Dim lNextProductNumber As Long = CLng(clsParam.GetParam(typParam.ID, typParam.Param, typConnection.chlHandler).NumField2)
 
                 ' Both numbers are produced in SQL inside the insert batch rather than in code.
@@ -430,10 +430,10 @@ Public Class clsProductStyle
             Dim sb As New System.Text.StringBuilder(sFormat)
             sb.Replace("<<STYLE_CODE>>", typProductStyle.Code)
             sb.Replace("<<STYLE_DESCRIPTION>>", typProductStyle.Description)
-            sb.Replace("<<COLOUR_CODE>>", clsParamVar.GetValue(typConnection, "PRODUCT_COLOUR", ReturnTypes.iID, lColourID, ReturnTypes.iCode, False, False))
-            sb.Replace("<<COLOUR_DESCRIPTION>>", clsParamVar.GetValue(typConnection, "PRODUCT_COLOUR", ReturnTypes.iID, lColourID, ReturnTypes.iDescription, False, False))
-            sb.Replace("<<SIZE_CODE>>", clsParamVar.GetValue(typConnection, "PRODUCT_SIZE", ReturnTypes.iID, lSizeID, ReturnTypes.iCode, False, False))
-            sb.Replace("<<SIZE_DESCRIPTION>>", clsParamVar.GetValue(typConnection, "PRODUCT_SIZE", ReturnTypes.iID, lSizeID, ReturnTypes.iDescription, False, False))
+            sb.Replace("<<COLOUR_CODE>>", clsParamVar.GetValue(typConnection, "PRODUCT_COLOUR", ReturnTypes.ID, lColourID, ReturnTypes.Code, False, False))
+            sb.Replace("<<COLOUR_DESCRIPTION>>", clsParamVar.GetValue(typConnection, "PRODUCT_COLOUR", ReturnTypes.ID, lColourID, ReturnTypes.Description, False, False))
+            sb.Replace("<<SIZE_CODE>>", clsParamVar.GetValue(typConnection, "PRODUCT_SIZE", ReturnTypes.ID, lSizeID, ReturnTypes.Code, False, False))
+            sb.Replace("<<SIZE_DESCRIPTION>>", clsParamVar.GetValue(typConnection, "PRODUCT_SIZE", ReturnTypes.ID, lSizeID, ReturnTypes.Description, False, False))
 
             Return sb.ToString
         Catch ex As Exception

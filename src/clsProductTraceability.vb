@@ -2,6 +2,16 @@ Imports DBConnector
 
 Public Class clsProductTraceability
     ''' <summary>
+    ''' The batch fields of the ICS_FIELD parameter, by its NumField1 (the label printers look them
+    ''' up by these numbers).
+    ''' </summary>
+    Public Enum BatchFieldFixed
+        BatchSerial = 2
+        UseByDate = 3
+        ManufactureDate = 7
+    End Enum
+
+    ''' <summary>
     ''' Rules are cached per traceability ID for the life of the process. Nothing in this class
     ''' removes an entry, so a later change to a loaded PROD_TRACEABILITY parameter is not seen.
     ''' </summary>
@@ -21,12 +31,12 @@ Public Class clsProductTraceability
                 With typTraceability
                     ' The enterable flags compare the number field with the parameter ID of the
                     ' Yes value, not with 1. The required flags are plain 1/0 flags.
-                    .BatchSerialEnterable = typParam.NumField1 = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ReturnIDFromNumCode)
+                    .BatchSerialEnterable = typParam.NumField1 = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)
                     .BatchSerialRequired = typParam.FlagField1 = 1
                     .IsSerialised = typParam.FlagField4 = 1
-                    .UseByDateEnterable = typParam.NumField2 = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ReturnIDFromNumCode)
+                    .UseByDateEnterable = typParam.NumField2 = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)
                     .UseByDateRequired = typParam.FlagField2 = 1
-                    .ManufactureDateEnterable = typParam.NumField3 = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ReturnIDFromNumCode)
+                    .ManufactureDateEnterable = typParam.NumField3 = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)
                     .ManufactureDateRequired = typParam.FlagField3 = 1
 
                     ' Only the enterable flags make a product traceable. A required or serialised
@@ -39,7 +49,7 @@ Public Class clsProductTraceability
                     ' TraceableDuring at its default. The special flags are set only for despatch
                     ' or a mobile scan in or out.
                     If typParam.NumField4 > 0 Then
-                        .TraceableDuring = clsParamVar.GetEnum(typConnection, "TRACEABLE_WHEN", typParam.NumField4, ManageParameters.ReturnTypes.ReturnNumCodeFromID, False)
+                        .TraceableDuring = clsParamVar.GetEnum(typConnection, "TRACEABLE_WHEN", typParam.NumField4, ManageParameters.ReturnTypes.NumField1, False)
                         Select Case .TraceableDuring
                             Case eTraceableWhen.Despatch, eTraceableWhen.MobileScanIn, eTraceableWhen.MobileScanOut
                                 .IsSpecialTraceable = True
@@ -66,7 +76,7 @@ Public Class clsProductTraceability
     ''' SerialBatch is widened only when hidden, so an existing width is kept. GradeDesc is narrowed
     ''' to 90 if wider than 100.
     ''' </summary>
-    Public Shared Sub SetBatchColumnVisibility(ByVal grdGrid As LANTAVIAGrid.StdGrid, ByVal lTraceabilityID As Long, ByVal typConnection As clsConnectionVars, Optional ByVal sWideColumn As String = "")
+    Public Shared Sub SetBatchColumnVisibility(ByVal grdGrid As ICSGrid.StdGrid, ByVal lTraceabilityID As Long, ByVal typConnection As clsConnectionVars, Optional ByVal sWideColumn As String = "")
         Try
             Dim typTraceability As cls_ProductTraceability = clsProductTraceability.GetProductTraceabilityRule(lTraceabilityID, typConnection)
 
@@ -127,7 +137,7 @@ Public Class clsProductTraceability
     ''' Field names are matched case-insensitively, and both SerialBatch and Serial_Batch are
     ''' accepted.
     ''' </summary>
-    Public Shared Sub SetBatchColumnVisibility(ByVal gdvView As LANTAVIAGrid.XtraDBGridView, ByVal lTraceabilityID As Long, ByVal typConnection As clsConnectionVars)
+    Public Shared Sub SetBatchColumnVisibility(ByVal gdvView As ICSGrid.XtraDBGridView, ByVal lTraceabilityID As Long, ByVal typConnection As clsConnectionVars)
         Try
             Dim typTraceability As cls_ProductTraceability = clsProductTraceability.GetProductTraceabilityRule(lTraceabilityID, typConnection)
 
@@ -144,7 +154,7 @@ Public Class clsProductTraceability
                 End With
             Next
 
-            Call LANTAVIAGrid.clsGridInitialisation.SetAutoResize(gdvView)
+            Call ICSGrid.clsGridInitialisation.SetAutoResize(gdvView)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -174,13 +184,13 @@ Public Class clsProductTraceability
             Dim dtsProds As DataSet = iConn.GetDataSet(sSQL)
 
             Select Case iConn.DatasetIsEmpty(dtsProds)
-                Case TrueFalseErrorType.Error_Occurred
+                Case TrueFalseErrorType.Error
                     chlErr.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, iConn.GetErrorException, MsgBoxStyle.Critical)
                     Return True
-                Case TrueFalseErrorType.True_Condition
+                Case TrueFalseErrorType.True
                     chlErr.MLMsg_Handler("clsProductTraceability_1", MsgBoxStyle.Exclamation)
                     Return True
-                Case TrueFalseErrorType.False_Condition
+                Case TrueFalseErrorType.False
                     ' DISTINCT checks each rule once, and the loop stops at the first traceable
                     ' one.
                     For i = 0 To dtsProds.Tables(0).Rows.Count - 1

@@ -25,7 +25,7 @@ Public Class clsProductWarehouseBatch
         CreateProductWarehouseBatch = False
         Try
             Dim typWMS_ProdWHBatch As New cls_WMS_ProdWHBatch
-            typWMS_ProdWHBatch.Active = YesNoType.True
+            typWMS_ProdWHBatch.Active = YesNoType.Yes
             typWMS_ProdWHBatch.GradeID = lGradeID
             typWMS_ProdWHBatch.PrincipalID = lPrincipalID
             typWMS_ProdWHBatch.ProductID = lProductID
@@ -553,7 +553,7 @@ Public Class clsProductWarehouseBatch
         Populate_WMS_ProdWHBatchList = New List(Of cls_WMS_ProdWHBatch)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Success
+                Case TrueFalseErrorType.False
                     For Each drDatarow As DataRow In dtsDataset.Tables(0).Rows
                         Dim typWMS_ProdWHBatch As New cls_WMS_ProdWHBatch
 
@@ -688,7 +688,7 @@ Public Class clsProductWarehouseBatch
             End If
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Success
+                Case TrueFalseErrorType.False
                     Return CLng(dtsDataset.Tables(0).Rows(0)("ID"))
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -715,7 +715,7 @@ Public Class clsProductWarehouseBatch
             sSQL &= " Order by SOHQTY DESC"
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Success
+                Case TrueFalseErrorType.False
                     Return CLng(dtsDataset.Tables(0).Rows(0)("ID"))
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -785,11 +785,11 @@ Public Class clsProductWarehouseBatch
         Try
             Dim mngParams As New ManageParameters.clsManageParameters
             mngParams.CentralHandler = chlHandler
-            Dim typConnection As clsConnectionVars = CommonLibrary.clsCommonFunctions.InitialiseConnectionVar(chlHandler, chlHandler.DatabaseObject, chlHandler.MultiLingualObject, mngParams)
+            Dim typConnection As clsConnectionVars = clsCommonFunctions.InitialiseConnectionVar(chlHandler, chlHandler.DatabaseObject, chlHandler.MultiLingualObject, mngParams)
             ' The stored statement named dtlProductWarehouseBatch gets a WHERE appended after it,
             ' so it must not end with its own WHERE or ORDER BY. The lookup key is ProdWHBatchID,
             ' not ID.
-            Dim sql As String = CommonLibrary.clsGridInfo.GetSQLStatement("WHERE name = " & chlHandler.DatabaseObject.Str2SQL("dtlProductWarehouseBatch"), typConnection).SQL_Statement
+            Dim sql As String = clsGridInfo.GetSQLStatement("WHERE name = " & chlHandler.DatabaseObject.Str2SQL("dtlProductWarehouseBatch"), typConnection).SQL_Statement
             sql &= vbCrLf & "WHERE ProdWHBatchID = " & lID
 
             Dim curDataset As DataSet = chlHandler.DatabaseObject.GetDataSet(sql)

@@ -386,7 +386,7 @@ Public Class clsProductWarehouseBatchBin
         Try
             Dim result As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case result
-                Case TrueFalseErrorType.Neither 'Dataset contains a value
+                Case TrueFalseErrorType.False 'Dataset contains a value
                     With dtsDataset.Tables(0).Rows(lRow)
                         typProdWHBatchBin.ID = .Item("ID")
                         typProdWHBatchBin.PrincipalID = .Item("PrincipalID")
@@ -546,7 +546,7 @@ Public Class clsProductWarehouseBatchBin
                     Select Case .DatasetIsEmpty(dts)
                         Case TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException, MsgBoxStyle.Critical)
-                        Case TrueFalseErrorType.Neither
+                        Case TrueFalseErrorType.False
                             ' A negative result raises a translated error that names the product
                             ' code, batch and bin code, and returns False before the receipt
                             ' records are processed.
@@ -865,7 +865,7 @@ Public Class clsProductWarehouseBatchBin
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsNewRecord)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.Neither
+                Case TrueFalseErrorType.False
                     lProdWHBatchBinID = dtsNewRecord.Tables(0).Rows(0)("ID")
             End Select
 
@@ -932,7 +932,7 @@ Public Class clsProductWarehouseBatchBin
                 Case TrueFalseErrorType.Error
                     'Error
                     Return -1
-                Case TrueFalseErrorType.Neither
+                Case TrueFalseErrorType.False
                     'The entry already exists
                     Return 0
                 Case TrueFalseErrorType.True
@@ -1171,7 +1171,7 @@ Public Class clsProductWarehouseBatchBin
                         ' Errors in this method are thrown to the caller instead of passing
                         ' through Err_Handler as elsewhere in the class.
                         Throw typConnection.dbcConnector.GetErrorException
-                    Case TrueFalseErrorType.Neither
+                    Case TrueFalseErrorType.False
                         bForceNewRow = False
                         For iSB As Integer = 0 To dtsSB.Tables(0).Rows.Count - 1
                             Dim dr = dtsSB.Tables(0).Rows(iSB)
@@ -1267,7 +1267,7 @@ Public Class clsProductWarehouseBatchBin
                     Throw typConnection.dbcConnector.GetErrorException
                 Case TrueFalseErrorType.True
                     'No bins with stock so do nothing
-                Case TrueFalseErrorType.Neither
+                Case TrueFalseErrorType.False
                     'Cycle through the bins and fetch what we need.
                     For iinsert = 0 To dtsBins.Tables(0).Rows.Count - 1
                         With dtsBins.Tables(0).Rows(iinsert)
@@ -1590,9 +1590,9 @@ Public Class clsProductWarehouseBatchBin
                 drNew.Item("BinLocationID") = -99
                 drNew.Item("BinLocationCode") = "?????"
                 drNew.Item("BinLocationDesc") = clsParamVar.GetValue(typConnection, "TRANSLATIONS",
-                                                                     ManageParameters.ReturnTypes.ScreenText,
+                                                                     ManageParameters.ReturnTypes.Code,
                                                                      "Short Stock location",
-                                                                     ManageParameters.ReturnTypes.DefaultText, False, False)
+                                                                     ManageParameters.ReturnTypes.Description, False, False)
                 drNew.Item("ProdWHBatchBinID") = lBinLocationID
                 drNew.Item("LastReceiptDate") = DBNull.Value
                 drNew.Item("AvailQty") = 0
@@ -1655,7 +1655,7 @@ Public Class clsProductWarehouseBatchBin
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.Neither
+                Case TrueFalseErrorType.False
                     Return True
                 Case TrueFalseErrorType.True
                     Return False
@@ -1694,7 +1694,7 @@ Public Class clsProductWarehouseBatchBin
                 sSQL &= " WHERE "
                 Select Case eSearch
                     Case AdvancedTextBox.eSearchField.Code : sSQL &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case AdvancedTextBox.eSearchField.LongDescription : sSQL &= " Description = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
+                    Case AdvancedTextBox.eSearchField.Description : sSQL &= " Description = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
                 sSQL &= " AND Active = 1 "
                 If sSearch1 <> "" Then sSQL &= " AND [WarehouseID] = " & Val(sSearch1)
@@ -1709,7 +1709,7 @@ Public Class clsProductWarehouseBatchBin
                     Return False
                 Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.Neither
+                Case TrueFalseErrorType.False
                     ' Two matches mean the entry is ambiguous, so False makes the text box open
                     ' its search list.
                     If dtsTmp.Tables(0).Rows.Count > 1 Then

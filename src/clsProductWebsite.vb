@@ -26,7 +26,7 @@ Public Class clsProductWebsite
             ' including an empty dataset, returns an empty list.
             tecError = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case tecError
-                Case DBConnector.TrueFalseErrorType.Was_False
+                Case DBConnector.TrueFalseErrorType.False
                     ' Every row of the first table is read, so the list keeps the query's row
                     ' order. An exception part way through returns the rows added before it.
                     For Each objRow In dtsDataset.Tables(0).Rows

@@ -196,10 +196,10 @@ Public Class clsProduct_ML
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.NotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
             End Select

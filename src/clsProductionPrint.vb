@@ -673,7 +673,7 @@ Public Class clsProductionPrint
                         ' The period overhead comes from the OVERHEAD_BY_PERIOD parameter for
                         ' lngPeriodID. The sixth argument is True only for the first row of the
                         ' view. Val turns a non-numeric result into 0.
-                        Dim decOverhead2 As Decimal = Val(clsParamVar.GetValue(typConnection, "OVERHEAD_BY_PERIOD", ReturnTypes.intPeriod, lngPeriodID, ReturnTypes.sysdecSingle, _iLineCounter = 0, False).ToString())
+                        Dim decOverhead2 As Decimal = Val(clsParamVar.GetValue(typConnection, "OVERHEAD_BY_PERIOD", ReturnTypes.ID, lngPeriodID, ReturnTypes.NumField1, _iLineCounter = 0, False).ToString())
                         Dim decOverhead As Decimal
 
                         ' Worked example: a period overhead of 10,000 over 20 available days gives

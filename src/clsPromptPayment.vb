@@ -583,7 +583,7 @@ Public Class clsPromptPayment
 
                     ' Both sides go through Val, so the setting and the Yes value are compared as
                     ' numbers. Adjustments are loaded only when the setting equals Yes.
-                    If Val(_typPaymentDefaults.GetValue("CRPAY_ADJUSTMENTS")) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes)) Then
+                    If Val(_typPaymentDefaults.GetValue("CRPAY_ADJUSTMENTS", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes)) Then
                         .Adjustments = clsPaymentAdjustments.GetPaymentAdjustments(lFMS_PromptPaymentID, ePaymentAdjustmentRefType.Prompt_Payment, typConnection)
                     End If
                 End If
@@ -636,7 +636,7 @@ Public Class clsPromptPayment
 
             sSQL = ""
             sSQL &= " SELECT "
-            If eSearch <> eSearchField.ID_FIELD Then
+            If eSearch <> eSearchField.ID Then
                 ' Two rows are enough to tell a unique match from an ambiguous one. An ID search
                 ' is not limited.
                 sSQL &= " TOP 2 "
@@ -647,14 +647,14 @@ Public Class clsPromptPayment
             sSQL &= " FROM "
             sSQL &= "   [FMS_PromptPayment] "
 
-            If eSearch = eSearchField.ID_FIELD Then
+            If eSearch = eSearchField.ID Then
                 sSQL &= " WHERE [FMS_PromptPayment].[ID] = " & lID
             Else
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case eSearchField.Code_Field
+                    Case eSearchField.Code
                         sSQL &= " [PaymentNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.Name_Field, eSearchField.Description_Field
+                    Case eSearchField.Description, eSearchField.Description
                         ' Name and description searches use the condition ID = -1 instead of
                         ' matching any text.
                         sSQL &= " ID = -1 "
@@ -915,5 +915,12 @@ Public Class clsPromptPayment
         GC.SuppressFinalize(Me)
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' The values of FMS_PromptPayment.DistributedFlag: 1 once the payment's distribution is written.
+    ''' </summary>
+    Public Enum ePromptPaymentDistFlags
+        Distributed = 1
+    End Enum
 
 End Class

@@ -23,11 +23,11 @@ Public Class clsPromptPaymentDist
             ' Only Returned_False, meaning rows exist, fills the object. Any other result leaves
             ' the defaults.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case TrueFalseErrorType.ErrorHasOccured
+                Case TrueFalseErrorType.Error
                     With typConnection.chlHandler
                         .Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     End With
-                Case TrueFalseErrorType.Returned_False
+                Case TrueFalseErrorType.False
                     With dtsDataSet.Tables(0).Rows(lRow)
                         Populate_FMS_PromptPaymentDist.ID = .Item("ID")
                         Populate_FMS_PromptPaymentDist.PromptPaymentID = .Item("PromptPaymentID")
@@ -202,7 +202,7 @@ Public Class clsPromptPaymentDist
             sSQL = GetSQL_FMS_PromptPaymentDist(typConnection, " WHERE PromptPaymentID = " & lPromptPaymentID)
             dtsDataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case TrueFalseErrorType.ErrorHasOccured
+                Case TrueFalseErrorType.Error
                     With typConnection.chlHandler
                         .Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     End With
@@ -234,7 +234,7 @@ Public Class clsPromptPaymentDist
             sSQL = GetSQL_FMS_PromptPaymentDist(typConnection, " WHERE PromptPaymentID = " & lPromptPaymentID)
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case TrueFalseErrorType.ErrorHasOccured
+                Case TrueFalseErrorType.Error
                     With typConnection.chlHandler
                         .Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     End With
@@ -317,7 +317,7 @@ Public Class clsPromptPaymentDist
                         typNewBASDetail.GSTAmount = CDbl(.Rows(i)("GSTAmount"))
                         ' The same parameter lookup runs for every line, so all details of one
                         ' payment get the same DocTypeID.
-                        typNewBASDetail.DocTypeID = CLng(typConnection.prmParameters.GetParamID("BAS_DOCUMENT_TYPE", ManageParameters.SearchParam_Types.ParamValue, 6, ManageParameters.SearchParam_SortByTypes.ParamValue))
+                        typNewBASDetail.DocTypeID = CLng(typConnection.prmParameters.GetParamID("BAS_DOCUMENT_TYPE", ManageParameters.SearchParam_Types.NumField1, 6, ManageParameters.SearchParam_SortByTypes.ID))
                         typNewBASDetail.DocDate = typPromptPayment.PaymentDate
                         typNewBASDetail.RefCode = ""
                         typNewBASDetail.RefName = typPromptPayment.PayeeName

@@ -22,9 +22,9 @@ Public Class clsPromptPaymentLine
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
                 ' Empty dataset: the new line is returned as created, with ID 0.
-                Case DBConnector.TrueFalseErrorType.TrueType
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.FalseType
+                Case DBConnector.TrueFalseErrorType.False
                     Dim datRow As DataRow
                     ' If lRow is past the last row, this throws and the Catch returns the
                     ' still-blank line.
@@ -42,7 +42,7 @@ Public Class clsPromptPaymentLine
                     locFMS_PromptPaymentLine.BASCategoryID = datRow("BASCategoryID")
                     locFMS_PromptPaymentLine.CategoryID = datRow("CategoryID")
 
-                Case DBConnector.TrueFalseErrorType.ErrType
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                                    typConnection.dbcConnector.GetErrorException, _
                                                                    MsgBoxStyle.Critical)
@@ -295,7 +295,7 @@ Public Class clsPromptPaymentLine
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
 
-                Case Is = DBConnector.TrueFalseErrorType.ErrType
+                Case Is = DBConnector.TrueFalseErrorType.Error
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                           typConnection.dbcConnector.GetErrorException, _
@@ -341,7 +341,7 @@ Public Class clsPromptPaymentLine
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
 
-                Case Is = DBConnector.TrueFalseErrorType.ErrType
+                Case Is = DBConnector.TrueFalseErrorType.Error
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                           typConnection.dbcConnector.GetErrorException, _
@@ -359,7 +359,7 @@ Public Class clsPromptPaymentLine
             For lLoop = 0 To dtsData.Tables(0).Rows.Count - 1
                 ' The array grows by one per row, so its length always matches the rows read.
                 ReDim Preserve GetPromptPaymentLines(lLoop)
-                GetPromptPaymentLines(lLoop) = Populate_FMS_PromptPaymentLine(dtsData, typConnection, lLoop)
+                GetPromptPaymentLines.SetValue(Populate_FMS_PromptPaymentLine(dtsData, typConnection, lLoop), lLoop)
             Next lLoop
 
         Catch myException As Exception

@@ -1,5 +1,5 @@
-Imports DBConnector.DBConnector
-Imports AdvancedTextBox.AdvancedTextBox
+Imports DBConnector
+Imports AdvancedTextBox
 
 ''' <summary>
 ''' Shared business functions for prospects, plus the iGetDetails instance method used by
@@ -322,7 +322,7 @@ Public Class clsProspect
                 ' Resolved once per process and cached in the shared field. 0 means not loaded
                 ' yet, so a lookup that yields 0 is repeated on every call.
                 _lLockTypeID = CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", _
-                            SearchParam_Types.CBO_Params, _
+                            SearchParam_Types.NumField1, _
                             ParameterTypes.CRM, _
                             SearchParam_SortByTypes.Code))
             End If
@@ -436,7 +436,7 @@ Public Class clsProspect
             Dim bResult As Boolean
             Dim sSQL As String = ""
             Dim newCode As New clsDefaultValueVar(typConnection, "CRM")
-            Dim eAutoCRMProspectNo As DBConnector.DBConnector.YesNoType = clsCommonFunctions.DetermineYesNo(newCode.GetValue("AUTO_NUMBER_PROSPECTS"), typConnection)
+            Dim eAutoCRMProspectNo As DBConnector.YesNoType = clsCommonFunctions.DetermineYesNo(newCode.GetValue("AUTO_NUMBER_PROSPECTS", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
 
             ' With bWithinTxn the caller owns the transaction. Nothing here begins, commits or
             ' rolls back, and no error or number message is shown.
@@ -811,53 +811,53 @@ Public Class clsProspect
                 ' A zero ID on the prospect means not set, so the DEBTOR_QUICKDEFAULTS value is
                 ' used instead. A missing or non-numeric default reads as 0 through Val.
                 If typProspect.CustomerGroupID = 0 Then
-                    .CustomGroupID = CLng(Val(QuickDefaults.GetValue("DQDEF_CUSTOMERGROUP")))
+                    .CustomGroupID = CLng(Val(QuickDefaults.GetValue("DQDEF_CUSTOMERGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
                 Else
                     .CustomGroupID = typProspect.CustomerGroupID
                 End If
                 If typProspect.SalesmanID = 0 Then
-                    .SalesManID = CLng(Val(QuickDefaults.GetValue("DQDEF_SALESMAN")))
+                    .SalesManID = CLng(Val(QuickDefaults.GetValue("DQDEF_SALESMAN", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
                 Else
                     .SalesManID = typProspect.SalesmanID
                 End If
                 If typProspect.SalesGroupID = 0 Then
-                    .SalesGroupID = CLng(Val(QuickDefaults.GetValue("DQDEF_SALESGROUPID")))
+                    .SalesGroupID = CLng(Val(QuickDefaults.GetValue("DQDEF_SALESGROUPID", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
                 Else
                     .SalesGroupID = typProspect.SalesGroupID
                 End If
                 If typProspect.SalesAreaID = 0 Then
-                    .SalesAreaID = CLng(Val(QuickDefaults.GetValue("DQDEF_SALESAREA")))
+                    .SalesAreaID = CLng(Val(QuickDefaults.GetValue("DQDEF_SALESAREA", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
                 Else
                     .SalesAreaID = typProspect.SalesAreaID
                 End If
                 ' From here on every account setting comes only from the quick defaults; the
                 ' prospect has no such fields.
-                .TermsID = CLng(Val(QuickDefaults.GetValue("DQDEF_TERMS")))
-                .CreditTypeID = CLng(Val(QuickDefaults.GetValue("DQDEF_CREDITTYPE")))
-                .CreditLimit = Val(QuickDefaults.GetValue("DQDEF_CREDITLIMIT"))
-                .AccountStatusID = CLng(Val(QuickDefaults.GetValue("DQDEF_STATUS")))
-                .CreditorAppicationlOnFile = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_CREDITAPPLICATION"), typConnection)
-                .CreditCheck = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_CREDITCHECK"), typConnection)
-                .ProofOfDelivery = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_PROOFOFDELIVERY"), typConnection)
-                .OrderNoRequired = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_ORDERNOREQD"), typConnection)
-                .Partial_BackOrder = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_ALLOWBACKORDER"), typConnection)
-                .InvoiceTypeID = CLng(Val(QuickDefaults.GetValue("DQDEF_INVOICETYPE")))
-                .PrintInvoice = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_PRINTINVOICE"), typConnection)
-                .InvoiceMethodID = CLng(Val(QuickDefaults.GetValue("DQDEF_INVOICEMETHOD")))
-                .StatementPrint = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_STATEMENTPRINT"), typConnection)
-                .CurrencyID = CLng(Val(QuickDefaults.GetValue("DQDEF_CURRENCY")))
-                .InsuranceFlag = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_INSURANCE"), typConnection)
-                .InsuranceChargeType = CLng(Val(QuickDefaults.GetValue("DQDEF_INSCHARGETYPE")))
-                .ApplyDGRateFlag = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_APPLYDGRATE"), typConnection)
-                .ApplyDGRateChargeType = CLng(Val(QuickDefaults.GetValue("DQDEF_DGRATECHAERGETYPE")))
-                .DebtorPricingMethod = CLng(Val(QuickDefaults.GetValue("DQDEF_PRICINGMETHOD")))
-                .CostCentreID = CLng(Val(QuickDefaults.GetValue("DQDEF_COSTCENTRE")))
-                .TaxTypeID = CLng(Val(QuickDefaults.GetValue("DQDEF_TAXTYPE")))
-                .SalesDiscountPercentage = Val(QuickDefaults.GetValue("DQDEF_SALESDISCOUNT"))
-                .SettlementDiscountPercentage = Val(QuickDefaults.GetValue("DQDEF_SETTDISCOUNT"))
-                .DebtorPricingMethod = CLng(Val(QuickDefaults.GetValue("DQDEF_PRICINGMETHOD")))
-                .PricingCodeID = CLng(Val(QuickDefaults.GetValue("DQDEF_PRICINGGROUP")))
-                .MinimumOrderValue = Val(QuickDefaults.GetValue("DQDEF_MINORDERVALUE"))
+                .TermsID = CLng(Val(QuickDefaults.GetValue("DQDEF_TERMS", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .CreditTypeID = CLng(Val(QuickDefaults.GetValue("DQDEF_CREDITTYPE", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .CreditLimit = Val(QuickDefaults.GetValue("DQDEF_CREDITLIMIT", clsDefaultValueVar.EnumReturnValue.DefaultValue))
+                .AccountStatusID = CLng(Val(QuickDefaults.GetValue("DQDEF_STATUS", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .CreditorAppicationlOnFile = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_CREDITAPPLICATION", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .CreditCheck = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_CREDITCHECK", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .ProofOfDelivery = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_PROOFOFDELIVERY", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .OrderNoRequired = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_ORDERNOREQD", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .Partial_BackOrder = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_ALLOWBACKORDER", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .InvoiceTypeID = CLng(Val(QuickDefaults.GetValue("DQDEF_INVOICETYPE", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .PrintInvoice = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_PRINTINVOICE", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .InvoiceMethodID = CLng(Val(QuickDefaults.GetValue("DQDEF_INVOICEMETHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .StatementPrint = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_STATEMENTPRINT", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .CurrencyID = CLng(Val(QuickDefaults.GetValue("DQDEF_CURRENCY", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .InsuranceFlag = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_INSURANCE", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .InsuranceChargeType = CLng(Val(QuickDefaults.GetValue("DQDEF_INSCHARGETYPE", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .ApplyDGRateFlag = clsCommonFunctions.DetermineYesNo(QuickDefaults.GetValue("DQDEF_APPLYDGRATE", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
+                .ApplyDGRateChargeType = CLng(Val(QuickDefaults.GetValue("DQDEF_DGRATECHAERGETYPE", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .DebtorPricingMethod = CLng(Val(QuickDefaults.GetValue("DQDEF_PRICINGMETHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .CostCentreID = CLng(Val(QuickDefaults.GetValue("DQDEF_COSTCENTRE", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .TaxTypeID = CLng(Val(QuickDefaults.GetValue("DQDEF_TAXTYPE", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .SalesDiscountPercentage = Val(QuickDefaults.GetValue("DQDEF_SALESDISCOUNT", clsDefaultValueVar.EnumReturnValue.DefaultValue))
+                .SettlementDiscountPercentage = Val(QuickDefaults.GetValue("DQDEF_SETTDISCOUNT", clsDefaultValueVar.EnumReturnValue.DefaultValue))
+                .DebtorPricingMethod = CLng(Val(QuickDefaults.GetValue("DQDEF_PRICINGMETHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .PricingCodeID = CLng(Val(QuickDefaults.GetValue("DQDEF_PRICINGGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
+                .MinimumOrderValue = Val(QuickDefaults.GetValue("DQDEF_MINORDERVALUE", clsDefaultValueVar.EnumReturnValue.DefaultValue))
 
                 .PostalAddress = typProspect.PostalAddress
                 .OperationalAddress = typProspect.OperationalAddress
@@ -1016,7 +1016,7 @@ Public Class clsProspect
         Try
 
             Dim newCode As New clsDefaultValueVar(typConnection, "CRM")
-            Dim eAutoCRMProspectNo As DBConnector.DBConnector.YesNoType = clsCommonFunctions.DetermineYesNo(newCode.GetValue("AUTO_NUMBER_PROSPECTS"), typConnection)
+            Dim eAutoCRMProspectNo As DBConnector.YesNoType = clsCommonFunctions.DetermineYesNo(newCode.GetValue("AUTO_NUMBER_PROSPECTS", clsDefaultValueVar.EnumReturnValue.DefaultValue), typConnection)
             ' With auto-numbering on, the number is produced inside the same SQL batch into
             ' @CRM_PROSPECTNO, and .ProspectNo is ignored. The variable exists only within that
             ' batch, so the declaration and the INSERT must run together.
@@ -1185,20 +1185,20 @@ Public Class clsProspect
         Dim sSQL As String = ""
         Dim newCode As clsDefaultValueVar
         Dim debtorAccountStatus As clsDebtorAccountStatusVar
-        Dim ePOD As DBConnector.DBConnector.YesNoType
+        Dim ePOD As DBConnector.YesNoType
         Try
             newCode = New clsDefaultValueVar(typConnection, "Debtor")
             debtorAccountStatus = New clsDebtorAccountStatusVar(typConnection)
             ' Both defaults are loaded together the first time, keyed only on the invoice type,
             ' and stay cached in the shared fields.
             If _lDefaultInvoiceTypeID = 0 Then
-                _lDefaultInvoiceTypeID = CLng(typConnection.prmParameters.GetParamID("INVOICE_TYPE", SearchParam_Types.CBO_Params, "DETAIL", SearchParam_SortByTypes.Code))
-                _lDefaultTaxID = CLng(Val(typConnection.prmParameters.GetParamID("TAX_TYPE", SearchParam_Types.TaxType, 1, SearchParam_SortByTypes.Code)))
+                _lDefaultInvoiceTypeID = CLng(typConnection.prmParameters.GetParamID("INVOICE_TYPE", SearchParam_Types.Code, "DETAIL", SearchParam_SortByTypes.Code))
+                _lDefaultTaxID = CLng(Val(typConnection.prmParameters.GetParamID("TAX_TYPE", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.Code)))
             End If
             ' Proof of delivery is Yes only when the Debtor default POD equals the stored value
             ' for Yes; otherwise ePOD keeps its default value.
-            If Val(newCode.GetValue("POD")) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
-                ePOD = DBConnector.DBConnector.YesNoType.Yes
+            If Val(newCode.GetValue("POD", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
+                ePOD = DBConnector.YesNoType.Yes
             End If
 
             sSQL = sSQL & "INSERT INTO [Debtor] "
@@ -1245,11 +1245,11 @@ Public Class clsProspect
             sSQL = sSQL & ", 1 " 'Debtor stauts active
             sSQL = sSQL & ", GETDATE() " 'Get current Date
             ' A new debtor always starts with the Open account status.
-            sSQL = sSQL & ", " & debtorAccountStatus.GetValue(EnumDebtorAccountStatus.Open, , typConnection) 'New Debtor Account Status must be open.
+            sSQL = sSQL & ", " & debtorAccountStatus.GetValue(EnumDebtorAccountStatus.Open, ManageParameters.ReturnTypes.ID, typConnection) 'New Debtor Account Status must be open.
             sSQL = sSQL & ", 1 "  'Statement Print
             sSQL = sSQL & ", " & _lDefaultTaxID  'Tax Type
             sSQL = sSQL & ", 1 " 'Print Invoice
-            sSQL = sSQL & ", " & Val(newCode.GetValue("DEF_DB_SALESAREA")) 'Default Sales Area
+            sSQL = sSQL & ", " & Val(newCode.GetValue("DEF_DB_SALESAREA", clsDefaultValueVar.EnumReturnValue.DefaultValue)) 'Default Sales Area
             sSQL = sSQL & ", " & _lDefaultInvoiceTypeID  'Invoice Type.
             sSQL = sSQL & ", " & ePOD 'Proof of delivery.
 
@@ -1382,7 +1382,7 @@ Public Class clsProspect
                                ByRef sDescription As String, _
                                ByVal sSearch1 As String, _
                                ByVal sSearch2 As String, _
-                               ByVal eSearch As eSearchField, _
+                               ByVal eSearch As AdvancedTextBox.eSearchField, _
                                ByVal chlHandler As CentralHandlerLibrary.Handler) As Boolean _
                                Implements AdvancedTextBox.iGetDetails.GetDetails
 
@@ -1390,9 +1390,9 @@ Public Class clsProspect
             Dim sSQL As String = ""
 
             ' An empty code is rejected without a query; an empty description is still searched.
-            If eSearch = eSearchField.CodeField And sCode = "" Then Return False
+            If eSearch = eSearchField.Code And sCode = "" Then Return False
 
-            If eSearch <> eSearchField.DBID Then
+            If eSearch <> eSearchField.ID Then
                 ' TOP 2 is enough to tell one match from several. More than one match returns
                 ' False, so the lookup never picks one of them.
                 sSQL = sSQL & " SELECT TOP 2 * FROM ("
@@ -1412,7 +1412,7 @@ Public Class clsProspect
             sSQL = sSQL & "      AND [Prospect_ML].[LanguageID] = " & chlHandler.Language.CurrentLanguageID
             sSQL = sSQL & "   ) "
 
-            If eSearch = eSearchField.DBID Then
+            If eSearch = eSearchField.ID Then
 
                 ' A lookup by ID ignores Active; code and name lookups only find active prospects.
                 sSQL = sSQL & " WHERE [Prospect].[ID] = " & lID
@@ -1425,9 +1425,9 @@ Public Class clsProspect
                 sSQL = sSQL & " WHERE "
 
                 Select Case eSearch
-                    Case eSearchField.CodeField
+                    Case eSearchField.Code
                         sSQL = sSQL & " [ProspectNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.DescriptionField
+                    Case eSearchField.Description
                         sSQL = sSQL & " [ProspectName] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
 

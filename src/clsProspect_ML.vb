@@ -190,12 +190,12 @@ Public Class clsProspect_ML
             Dim dstDataset As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case DBConnector.DB_STATUS.ENUM_DB_ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.DB_STATUS.ENUM_DB_HAS_DATA
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.DB_STATUS.ENUM_DB_EMPTY
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 

@@ -599,7 +599,7 @@ Public Class clsPurchaseCreditBatchDetail
             Dim clsDefaults As New clsDefaultValueVar(typConnection, "WMS_GEN_DEFAULTS")
             ' ALLOW_NEGATIVE counts as on only when its numeric value equals the system code of
             ' Yes.
-            If Val(clsDefaults.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YesNoType_Yes, ManageParameters.ReturnTypes.SystemCode)) Then
+            If Val(clsDefaults.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 bAllowNegative = True
             End If
 
@@ -611,7 +611,7 @@ Public Class clsPurchaseCreditBatchDetail
                 For iCount As Integer = 0 To .BatchDetailLines.Count - 1
 
                     ' Dont decrease stock for Non Inventory Products.
-                    If ._NonInventory = DBConnector.YesNoType.YesNoType_No And .BatchDetailLines(iCount).QtyDespatched <> 0 Then
+                    If ._NonInventory = DBConnector.YesNoType.No And .BatchDetailLines(iCount).QtyDespatched <> 0 Then
 
                         ' Populate the object
                         typTransaction = PopulateTransaction(typPurchaseCredit, iProductLine, iCount, typConnection)

@@ -21,7 +21,7 @@ Public Class clsPurchaseCreditFinStatusVar
     ''' Returns the field named by eField from the row whose NumField1 equals eStatus. Returns ""
     ''' when no row matches or the data cannot load.
     ''' </summary>
-    Public Shared Function GetValue(ByVal eStatus As ePurchaseCreditFinStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.StringField) As String
+    Public Shared Function GetValue(ByVal eStatus As ePurchaseCreditFinStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
         Dim strResult As String = ""
 
         Try

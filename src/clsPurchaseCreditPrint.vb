@@ -341,7 +341,7 @@ Class clsPurchaseCreditPrint
                     Case DBConnector.TrueFalseErrorType.[Error]
                         .chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                    Case DBConnector.TrueFalseErrorType.NoError
+                    Case DBConnector.TrueFalseErrorType.False
                         'populate hstPrintFormats
                         LoadFormats = New Hashtable
                         Dim typParam As ManageParameters.cls_Param
@@ -932,10 +932,10 @@ Class clsPurchaseCreditPrint
             End With
 
             'get the PO Details
-            clsOrder.GetDetails(_typPurchaseCredit.PurchaseOrderID, sCustReference, "", "", "", , _typConnection.chlHandler)
+            clsOrder.GetDetails(_typPurchaseCredit.PurchaseOrderID, sCustReference, "", "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
 
             'get the Delivery Area Details
-            clsDespatchArea.GetDetails(_typInvoice.NumField6, "", sDelArea, "", "", , _typConnection.chlHandler)
+            clsDespatchArea.GetDetails(_typInvoice.NumField6, "", sDelArea, "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
 
             'add customer information
             stbHeader.Replace("%CompanyABN%", HttpUtility.HtmlEncode(_typCompanyInfo.ABN))
@@ -1014,7 +1014,7 @@ Class clsPurchaseCreditPrint
 
             'Get the Invoice Message text
 
-            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsMessages) = DBConnector.TrueFalseErrorType.NoError Then
+            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsMessages) = DBConnector.TrueFalseErrorType.False Then
                 ' Only the first message row is used.
                 stbFooter.Replace("%InvMessage%", HttpUtility.HtmlEncode(_dtsMessages.Tables(0).Rows(0).Item("TextField4").ToString))
             Else
@@ -1022,7 +1022,7 @@ Class clsPurchaseCreditPrint
             End If
 
             'Get the generic line message text
-            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsGenericMessages) = DBConnector.TrueFalseErrorType.NoError Then
+            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsGenericMessages) = DBConnector.TrueFalseErrorType.False Then
                 stbFooter.Replace("%GenericLineMessage%", HttpUtility.HtmlEncode(_dtsGenericMessages.Tables(0).Rows(0).Item("TextField4").ToString))
             Else
                 stbFooter.Replace("%GenericLineMessage%", "")
@@ -1428,7 +1428,7 @@ Class clsPurchaseCreditPrint
                         _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                               .GetErrorException, MsgBoxStyle.Critical)
 
-                    Case DBConnector.TrueFalseErrorType.NoError
+                    Case DBConnector.TrueFalseErrorType.False
                         With dtsTransactions.Tables(0)
                             For i As Integer = 0 To .Rows.Count - 1
                                 typProduct = New cls_WMS_CustomerProduct

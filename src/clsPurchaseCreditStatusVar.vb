@@ -21,7 +21,7 @@ Public Class clsPurchaseCreditStatusVar
     ''' <summary>
     ''' Returns "" when the parameters fail to load or no row holds this enum value.
     ''' </summary>
-    Public Shared Function GetValue(ByVal eStatus As ePurchaseCreditStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ParameterDescription) As String
+    Public Shared Function GetValue(ByVal eStatus As ePurchaseCreditStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
         Dim sField As String = ""
         Try
             If _dtvView Is Nothing Then LoadData(typConnection)

@@ -17,7 +17,7 @@ Public Class clsPurchaseCreditTypeVar
     ''' <summary>
     ''' Returns "" when the parameters fail to load or no row matches.
     ''' </summary>
-    Public Shared Function GetValue(ByVal eStatus As ePurchaseOrderType, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ParameterDescription) As String
+    Public Shared Function GetValue(ByVal eStatus As ePurchaseOrderType, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
         Dim sField As String = ""
         Try
             If _dtvView Is Nothing Then LoadData(typConnection)

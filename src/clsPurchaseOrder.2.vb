@@ -2,7 +2,7 @@ Imports DBConnector
 Imports DBConnector.DBConnection
 Imports CommonLibrary
 Imports System.Reflection
-Imports AdvancedTextBox.iGetDetails
+Imports iGetDetails = AdvancedTextBox.iGetDetails
 Imports System.Xml.Serialization
 Imports DevExpress.XtraPrinting
 Imports DevExpress.XtraReports.Parameters
@@ -30,9 +30,9 @@ Partial Public Class clsPurchaseOrder
 
             ' Set the Status to Part Received
             With typPurchaseOrder
-                .StatusID = typConnection.prmParameters.GetParamID("PURCHASE_ORDER_STATUS", ManageParameters.SearchParam_Types.Name_ID, 1, ManageParameters.SearchParam_SortByTypes.Para_Positions)
+                .StatusID = typConnection.prmParameters.GetParamID("PURCHASE_ORDER_STATUS", ManageParameters.SearchParam_Types.NumField1, 1, ManageParameters.SearchParam_SortByTypes.ID)
                 ' Set the Financial Status to Not Paid
-                .FinancialStatusID = typConnection.prmParameters.GetParamID("PURCHASE_ORDER_FIN_STATUS", ManageParameters.SearchParam_Types.Name_ID, 2, ManageParameters.SearchParam_SortByTypes.Para_Positions)
+                .FinancialStatusID = typConnection.prmParameters.GetParamID("PURCHASE_ORDER_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, 2, ManageParameters.SearchParam_SortByTypes.ID)
                 ' Val reads any non-numeric text as 0. The "00" format keeps at least two digits,
                 ' so "03" becomes "04" and "99" becomes "100".
                 dValue = Val(.BackOrderNo) + 1
@@ -175,7 +175,7 @@ Partial Public Class clsPurchaseOrder
                                 .QtyReceived = 0.0
                                 .QtyBackOrder = 0.0
                                 .ExtCost = .QtyOrdered * .UnitCost
-                                .TaxAmount = gcmlFunction.RoundNumber(.ExtCost * (clsParamVar.GetValue(typConnection, "TAX", ManageParameters.ReturnTypes.ParamClass, .TaxID, ManageParameters.ReturnTypes.NumField1, False, False) / 100.0), -1)
+                                .TaxAmount = gcmlFunction.RoundNumber(.ExtCost * (clsParamVar.GetValue(typConnection, "TAX", ManageParameters.ReturnTypes.ID, .TaxID, ManageParameters.ReturnTypes.NumField1, False, False) / 100.0), -1)
                                 .LineTotal = .ExtCost + .TaxAmount
 
                                 ' Add to the purchase order header totals.
@@ -217,12 +217,12 @@ Partial Public Class clsPurchaseOrder
             ' every other case the part received status set at the top remains.
             If _typPODefaults.GetValue_DefaultValue("PURCH_REQUIRE_AUTH") = clsYesNoVar.Yes(typConnection) Then
                 Dim lGroupID As Long = ICS_Security.clsUser.GetAuthorisationLevelID(typConnection.chlHandler.UserID)
-                Dim decAuthLimit As Decimal = gcmlFunction.GetValue(clsParamVar.GetValue(typConnection, "PURCHASE_ORDER_AUTH_LEVEL", ManageParameters.ReturnTypes.ParamClass, lGroupID, ManageParameters.ReturnTypes.NumField1, False, False), 6)
+                Dim decAuthLimit As Decimal = gcmlFunction.GetValue(clsParamVar.GetValue(typConnection, "PURCHASE_ORDER_AUTH_LEVEL", ManageParameters.ReturnTypes.ID, lGroupID, ManageParameters.ReturnTypes.NumField1, False, False), 6)
                 If typPurchaseOrder.TotalAmount <= decAuthLimit Then
                     If Not typPurchaseOrder.TotalAmount = 0 Then
                         typPurchaseOrder.StatusID = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
                     Else
-                        Dim dCanCreateZero As Double = Val(clsParamVar.GetValue(typConnection, "PURCHASE_ORDER_AUTH_LEVEL", ManageParameters.ReturnTypes.ParamClass, lGroupID, ManageParameters.ReturnTypes.SearchField1, False, False))
+                        Dim dCanCreateZero As Double = Val(clsParamVar.GetValue(typConnection, "PURCHASE_ORDER_AUTH_LEVEL", ManageParameters.ReturnTypes.ID, lGroupID, ManageParameters.ReturnTypes.NumField1, False, False))
                         If dCanCreateZero = 1 Then 'yes - can create zero value orders without authorisation
                             typPurchaseOrder.StatusID = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
                         End If

@@ -22,13 +22,13 @@ Partial Public Class clsPurchaseOrder
         Try
 
             Dim strSQL As String = ""
-            Dim lCancelled As Long = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.BothIfoCodeAndID))
-            Dim lReceipted As Long = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection, ManageParameters.ReturnTypes.BothIfoCodeAndID))
+            Dim lCancelled As Long = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID))
+            Dim lReceipted As Long = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection, ManageParameters.ReturnTypes.ID))
 
 
             ' reset the flag to false if the po is cancelled or reciepted
-            If typPurchaseOrder.StatusID = CDbl(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.BothIfoCodeAndID)) Or _
-                typPurchaseOrder.StatusID = CDbl(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection, ManageParameters.ReturnTypes.BothIfoCodeAndID)) Then
+            If typPurchaseOrder.StatusID = CDbl(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID)) Or _
+                typPurchaseOrder.StatusID = CDbl(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection, ManageParameters.ReturnTypes.ID)) Then
 
                 ' ReCalcExchangeRates selects orders by IsReCalcExchangeRate = 1, so clearing the
                 ' flag here stops it from picking this order up again.
@@ -68,8 +68,8 @@ Partial Public Class clsPurchaseOrder
         Dim strSQL As String = ""
 
         Try
-            Dim lCancelled As Long = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Cancelled, typconnection, ManageParameters.ReturnTypes.BothIfoCodeAndID))
-            Dim lReceipted As Long = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typconnection, ManageParameters.ReturnTypes.BothIfoCodeAndID))
+            Dim lCancelled As Long = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Cancelled, typconnection, ManageParameters.ReturnTypes.ID))
+            Dim lReceipted As Long = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typconnection, ManageParameters.ReturnTypes.ID))
 
             'set flag for all purchase orders of this currency to be recalculated except for CANCELLED or receipted one              
             strSQL = "UPDATE PurchaseOrder SET IsReCalcExchangeRate = 1, BuyExchangeRate = " & dFXRate
@@ -147,7 +147,7 @@ Partial Public Class clsPurchaseOrder
             bIsBackOrder = typPurchaseOrder.OrderTypeID = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", 3, ManageParameters.ReturnTypes.ID, False)
 
             'DoNotUpdateSupplierPrice
-            If Val(_typPODefaults.GetValue("DO_NOT_UPDATE_SUPPLIER_PRODUCT", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.CheckBox, ManageParameters.ReturnTypes.BothIfoCodeAndID) Then bDoNotUpdateSupplierProducts = True
+            If Val(_typPODefaults.GetValue("DO_NOT_UPDATE_SUPPLIER_PRODUCT", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then bDoNotUpdateSupplierProducts = True
 
             'get out of here if we need to
             If typPurchaseOrder._IsSundry OrElse bIsBackOrder OrElse bDoNotUpdateSupplierProducts Then Return True
@@ -159,7 +159,7 @@ Partial Public Class clsPurchaseOrder
                 With typPurchaseOrder.PurchaseOrderLines(lCounter)
 
                     'Do not update supplier product for special price lines
-                    If .SpecialPriceFlag = DBConnector.YesNoType.CheckBox Then Continue For
+                    If .SpecialPriceFlag = DBConnector.YesNoType.Yes Then Continue For
 
                     ' if product is a pick and product in supplier product table
                     ' then update the supplier product table
@@ -325,7 +325,7 @@ Partial Public Class clsPurchaseOrder
 
             ' An invoice whose InvoiceUpdated flag is set is left untouched, and the user is
             ' warned.
-            If typinvoice.InvoiceUpdated = DBConnector.YesNoType.CheckBox Then
+            If typinvoice.InvoiceUpdated = DBConnector.YesNoType.Yes Then
                 typConnection.chlHandler.MLMsg_Handler("frmPurchaseOrder_69", MsgBoxStyle.Exclamation, typinvoice.InvoiceRef)
                 Return False
             End If
@@ -335,7 +335,7 @@ Partial Public Class clsPurchaseOrder
             'on the creditor invoice.
             'Unless the Currency ID = 0, because the creditor which originated the PO does not trade in foreign currency. 
 
-            If clsModulesInstalled.IsModuleInst(enumICSModules.MULTICURRENCY, typConnection, False) = True And typinvoice.CurrencyID > 0 Then
+            If clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.MULTICURRENCY, typConnection, False) = True And typinvoice.CurrencyID > 0 Then
 
                 If typinvoice.CurrencyID = typPurchaseOrder.CurrencyID Then
                     typinvoice.ExchangeRate = CDbl(decExchangeRate)

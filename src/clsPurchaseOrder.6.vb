@@ -9,7 +9,7 @@ Imports DBStructure.DBStructureModule
 Imports SystemPublicInterface
 Imports PrintPreview
 Imports Multilingual
-Imports lantaviaSync
+Imports icsSync
 Imports Newtonsoft.Json
 Imports LANTAVIA_Enums
 Imports AdvancedTextBox
@@ -64,7 +64,7 @@ Partial Public Class clsPurchaseOrder
 
             dst1 = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dst1)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
@@ -113,7 +113,7 @@ Partial Public Class clsPurchaseOrder
                 End If
                 recPurchaseOrderLock = clsRecordLock.Populate(_lLockTypeID, lPurchaseOrderID, typConnection)
                 Select Case clsRecordLock.CheckLock(recPurchaseOrderLock, False, typConnection, sLockedBy)
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.Error
                         Return False
                     Case DBConnector.TrueFalseErrorType.True
                         typConnection.chlHandler.MLMsg_Handler("stdRecordLocked_2", MsgBoxStyle.Exclamation, New String() {_sLockTypeDesc, typPurchaseOrder.OrderNo & "-" & typPurchaseOrder.BackOrderNo, sLockedBy})
@@ -234,7 +234,7 @@ Partial Public Class clsPurchaseOrder
             End If
             recPurchaseOrderLock = clsRecordLock.Populate(_lLockTypeID, lPurchaseOrderID, typConnection)
             Select Case clsRecordLock.CheckLock(recPurchaseOrderLock, False, typConnection, sLockedBy)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
                     typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, New String() {sLockedBy})
@@ -270,7 +270,7 @@ Partial Public Class clsPurchaseOrder
             sSQL = sSQL & " AND StatusID <> " & clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Cancelled, typConnection)
             dst1 = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dst1)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
@@ -347,7 +347,7 @@ Partial Public Class clsPurchaseOrder
             If bSucceeded And clsClientPreferences.GetClientPrefDefaultID("STORE_STOCK_VALUE_IN_GL", typConnection) = clsYesNoVar.Yes(typConnection) Then
 
                 'Updating StockDistribution record in order for it to be re-calculated.
-                sSQL = clsStockDistribution.GetSQL_UpdateNeedsDistributionFlag(New List(Of Long) From {eTransactionTypes.StockMovement, eTransactionTypes.Reversal, eTransactionTypes.StockRollback},
+                sSQL = clsStockDistribution.GetSQL_UpdateNeedsDistributionFlag(New List(Of Long) From {clsWarehouse.eTransactionTypes.StockMovement, clsWarehouse.eTransactionTypes.Reversal, clsWarehouse.eTransactionTypes.StockRollback},
                                                                                lPurchaseOrderID, DBConnector.YesNoType.Yes, typConnection)
                 bSucceeded = typConnection.dbcConnector.ExecTransaction(sSQL)
 
@@ -371,7 +371,7 @@ Partial Public Class clsPurchaseOrder
             If typPurchaseOrder.SalesOrderID > 0 And eOrderType = ePurchaseOrderType.Indent And bSucceeded Then
 
                 Dim typSalesOrder As cls_SalesOrder = clsSalesOrder.GetSalesOrder(typPurchaseOrder.SalesOrderID, typConnection, True)
-                bSucceeded = clsSalesOrder.ReverseSalesOrder(typSalesOrder.ID, typSalesOrder.FinancialStatusID, False, , , typConnection)
+                bSucceeded = clsSalesOrder.ReverseSalesOrder(typSalesOrder.ID, typSalesOrder.FinancialStatusID, False, 0, False, typConnection)
                 typSalesOrder = Nothing
 
             End If

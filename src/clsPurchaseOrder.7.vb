@@ -30,7 +30,7 @@ Partial Public Class clsPurchaseOrder
             If _lSundryTypeID = 0 Then
                 ' Resolved on the first call only and reused by every later call, since the field
                 ' is Shared.
-                _lSundryTypeID = typConnection.prmParameters.GetParamID(ADOVar.sParameter_PURCHASE_ORDER_TYPE, SearchParam_Types.ViewableParams, clsParamVar.cSundry, SearchParam_SortByTypes.Name)
+                _lSundryTypeID = typConnection.prmParameters.GetParamID(ADOVar.sParameter_PURCHASE_ORDER_TYPE, SearchParam_Types.Code, clsParamVar.cSundry, SearchParam_SortByTypes.ID)
             End If
 
             ' Sundry orders never touched stock or cost, so there is nothing to reverse.
@@ -40,7 +40,7 @@ Partial Public Class clsPurchaseOrder
 
             ' Negative stock is allowed only when the setting equals the Yes value. A missing or
             ' non-numeric setting gives Val 0.
-            If CLng(Val(typDefaults.GetValue(ADOVar.sDefault_ALLOW_NEGATIVE, clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.True) Then
+            If CLng(Val(typDefaults.GetValue(ADOVar.sDefault_ALLOW_NEGATIVE, clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 bAllowNegativeStock = True
             Else
                 bAllowNegativeStock = False
@@ -52,7 +52,7 @@ Partial Public Class clsPurchaseOrder
 
             'Get PO lines
 
-            Dim viewLines As DataView = clsPurchaseOrderLine.GetPurchaseOrderLines(typPurchaseOrder.ID, , typConnection, "grdPurchaseOrderProduct")
+            Dim viewLines As DataView = clsPurchaseOrderLine.GetPurchaseOrderLines(typPurchaseOrder.ID, False, typConnection, "grdPurchaseOrderProduct")
             ' An order with no lines is reported as an error and nothing is reversed.
             If clsCommonFunctions.IsDataViewEmpty(viewLines, typConnection) = True Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -92,25 +92,25 @@ Partial Public Class clsPurchaseOrder
             ' Stock transfers skip the cost reversal entirely.
             If ePurchaseOrderType <> ePurchaseOrderType.StockTransfer Then
                 eCostUpdateMethod = clsCostUpdateMethodVar.GetEnumValue(Val(_typINVDefaults.GetValue(ADOVar.sDefault_BUY_COST_UPDATE_METHOD, clsDefaultValueVar.EnumReturnValue.DefaultValue)), typConnection)
-                If eCostUpdateMethod = General.eCostUpdateMethod.Average OrElse eCostUpdateMethod = General.eCostUpdateMethod.LastCost Then 'Update Cost Record
+                If eCostUpdateMethod = DBStructure.eCostUpdateMethod.Average OrElse eCostUpdateMethod = DBStructure.eCostUpdateMethod.LastCost Then 'Update Cost Record
                     If typPurchaseOrder.OverseasOrder Then
                         ' Freight is included in the cost reversal only when the matching overseas
                         ' or local setting is Yes.
-                        If CLng(Val(_typINVDefaults.GetValue(ADOVar.sDefault_OVERSEAS_INC_FREIGHT, clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.True) Then
+                        If CLng(Val(_typINVDefaults.GetValue(ADOVar.sDefault_OVERSEAS_INC_FREIGHT, clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                             bIncludeFreight = True
                         End If
                     Else
-                        If CLng(Val(_typINVDefaults.GetValue(ADOVar.sDefault_LOCAL_INC_FREIGHT, clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.True) Then
+                        If CLng(Val(_typINVDefaults.GetValue(ADOVar.sDefault_LOCAL_INC_FREIGHT, clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                             bIncludeFreight = True
                         End If
                     End If
 
                     ' Cost records are reversed before any stock transaction is written. If this
                     ' fails, the function returns without posting stock.
-                    If eCostUpdateMethod = General.eCostUpdateMethod.Average Then
+                    If eCostUpdateMethod = DBStructure.eCostUpdateMethod.Average Then
                         bResult = clsPurchaseOrderLine.UpdateAverageCost(typPurchaseOrder, True, bIncludeFreight, typConnection)
-                    ElseIf eCostUpdateMethod = General.eCostUpdateMethod.LastCost Then
-                        bResult = clsPurchaseOrderLine.UpdateLastCost(typPurchaseOrder, True, bIncludeFreight, typConnection, bShowError:=False)
+                    ElseIf eCostUpdateMethod = DBStructure.eCostUpdateMethod.LastCost Then
+                        bResult = clsPurchaseOrderLine.UpdateLastCost(typPurchaseOrder, True, bIncludeFreight, typConnection)
                     End If
 
                     If Not bResult Then
@@ -135,7 +135,7 @@ Partial Public Class clsPurchaseOrder
                 viewLines.RowFilter = "ID = " & viewRowView.Item(ADOVar.LANTAVIA_DB_Col_PurchaseOrderLineID)
 
                 'Only Create a stock transaction if the product is an inventory product and the qty has changed
-                If viewLines.Item(0).Item(ADOVar.LANTAVIA_DB_Col_NonInventory) = YesNoType.False And viewLines.Item(0).Item("QtyReceived") <> 0 Then
+                If viewLines.Item(0).Item(ADOVar.LANTAVIA_DB_Col_NonInventory) = YesNoType.No And viewLines.Item(0).Item("QtyReceived") <> 0 Then
                     stockTransaction = New cls_WMS_StockTransaction()
                     stockTransaction.PrincipalID = typPurchaseOrder.PrincipalID
                     stockTransaction.ProductID = viewLines.Item(0).Item(ADOVar.LANTAVIA_DB_Col_ProductID)
@@ -190,8 +190,8 @@ Partial Public Class clsPurchaseOrder
 
             '***************************************************************
             'Check to see if we are creating a Stock Transfer Adjust Table
-            If bResult And typPurchaseOrder.OrderTypeID = clsParamVar.GetID(typConnection, ADOVar.sParameter_PURCHASE_ORDER_TYPE, clsParamVar.cStockTransfer) Then
-                bResult = clsPurchaseOrderLine.CreateStockTransferAdjustTransactions(typPurchaseOrder, typConnection, , bCancelling:=True)
+            If bResult And typPurchaseOrder.OrderTypeID = clsParamVar.GetID(typConnection, ADOVar.sParameter_PURCHASE_ORDER_TYPE, ePurchaseOrderType.StockTransfer) Then
+                bResult = clsPurchaseOrderLine.CreateStockTransferAdjustTransactions(typPurchaseOrder, typConnection, False, bIsReverse:=True)
             End If
 
         Catch ex As Exception
@@ -233,7 +233,7 @@ Partial Public Class clsPurchaseOrder
             Dim dsStockCheck As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsStockCheck)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return False
                 Case TrueFalseErrorType.False
@@ -267,7 +267,7 @@ Partial Public Class clsPurchaseOrder
         Try
             sSQL = ""
             sSQL = "UPDATE " & ADOVar.LANTAVIA_DB_SCHEMA_TABLE_PURCHASE_ORDER
-            sSQL = sSQL & " SET " & ADOVar.LANTAVIA_DB_Col_PrintedFlag & " = " & YesNoType.True
+            sSQL = sSQL & " SET " & ADOVar.LANTAVIA_DB_Col_PrintedFlag & " = " & YesNoType.Yes
             sSQL = sSQL & " WHERE ID = " & lPurchaseOrderID
 
             ' Failures are only reported, because the caller gets no result back.
@@ -310,7 +310,7 @@ Partial Public Class clsPurchaseOrder
             If _typPODefaults.GetValue_DefaultValue(ADOVar.sDefault_PURCHASE_ORDER_IMPORT_DISCOUNT) = clsYesNoVar.Yes(typConnection) Then
                 ' The quantity used is QtyReceived when the status parameter equals the received
                 ' value, otherwise QtyOrdered.
-                Dim sQtyRcvd As String = "CASE WHEN PO_Status.NumField1 = " & clsParamVar.cReceived & " THEN POL.QtyReceived ELSE POL.QtyOrdered END"
+                Dim sQtyRcvd As String = "CASE WHEN PO_Status.NumField1 = " & ePurchaseOrderStatus.Receipted & " THEN POL.QtyReceived ELSE POL.QtyOrdered END"
                 ' Example: received 10 at UnitCost 5 with tax rate 10 gives 10 * 5 * 10 / 100 = 5.
                 ' With DiscountAmount 2 and Tax 4, PreDiscountTax is 5 + 2 - 4 = 3.
                 sSQL &= "     , " & sQtyRcvd & " * (POL.UnitCost * P_Tax.NumField1 / 100) + POL.DiscountAmount - POL.Tax AS PreDiscountTax" & vbNewLine
@@ -359,7 +359,7 @@ Partial Public Class clsPurchaseOrder
             Dim dsGLDetail As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsGLDetail)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return Nothing
                 ' An empty result is still returned as a DataSet. Nothing is returned only on
@@ -402,7 +402,7 @@ Partial Public Class clsPurchaseOrder
 
             If _typPODefaults Is Nothing Then _typPODefaults = New clsDefaultValueVar(typConnection, ADOVar.sDefault_PURCHASE_ORDER)
             If _typPODefaults.GetValue_DefaultValue(ADOVar.sDefault_PURCHASE_ORDER_IMPORT_DISCOUNT) = clsYesNoVar.Yes(typConnection) Then
-                Dim sQtyRcvd As String = "CASE WHEN PO_Status.NumField1 = " & clsParamVar.cReceived & " THEN PurchaseOrderLine.QtyReceived ELSE PurchaseOrderLine.QtyOrdered END"
+                Dim sQtyRcvd As String = "CASE WHEN PO_Status.NumField1 = " & ePurchaseOrderStatus.Receipted & " THEN PurchaseOrderLine.QtyReceived ELSE PurchaseOrderLine.QtyOrdered END"
                 ' This overload computes PreDiscountTax from LocalUnitCost and does not add
                 ' DiscountAmount or subtract Tax.
                 sb.AppendLine(", " & sQtyRcvd & " * PurchaseOrderLine.LocalUnitCost * P_Tax.NumField1 / 100 AS PreDiscountTax")
@@ -454,7 +454,7 @@ Partial Public Class clsPurchaseOrder
             Dim dsGLDetail As DataSet = typConnection.dbcConnector.GetDataSet(sb.ToString)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsGLDetail)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return Nothing
                 Case Else

@@ -120,7 +120,7 @@ Partial Public Class clsPurchaseOrder
     ''' </summary>
     Public Shared Sub UnlockPurchaseOrder(ByVal lPurchaseOrderID As Long, ByVal typConnection As clsConnectionVars)
         Try
-            clsRecordLock.UnLockRecord(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.Name_ID, CStr(87), ManageParameters.SearchParam_SortByTypes.Disabled), lPurchaseOrderID, typConnection)
+            clsRecordLock.UnLockRecord(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(87), ManageParameters.SearchParam_SortByTypes.ID), lPurchaseOrderID, typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -154,11 +154,11 @@ Partial Public Class clsPurchaseOrder
             If _lLockTypeID = 0 Then
                 _lLockTypeID = Val(typConnection.prmParameters.GetParamID(
                     "RECORD_LOCK_TYPE",
-                    ManageParameters.SearchParam_Types.Name_ID, CStr(87),
-                    ManageParameters.SearchParam_SortByTypes.Disabled))
+                    ManageParameters.SearchParam_Types.NumField1, CStr(87),
+                    ManageParameters.SearchParam_SortByTypes.ID))
                 _sLockTypeDesc = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE",
                     ManageParameters.SearchParam_Types.ID, CStr(_lLockTypeID),
-                    ManageParameters.SearchParam_SortByTypes.Name)
+                    ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             ' A non-zero result means the record is locked; sLockedBy then names the holder for
@@ -183,11 +183,11 @@ Partial Public Class clsPurchaseOrder
                                 GetValue(ePurchaseOrderStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID))
 
             If bAuthorise Then
-                Dim typUser As cls_User = clsUser.GetUser(typConnection.chlHandler.UserID)
+                Dim typUser As ICS_Security.cls_User = ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID)
                 Dim typParam As ManageParameters.cls_Param =
                         typConnection.prmParameters.GetParamClass(
                         sParamType:="PURCHASE_ORDER_AUTH_LEVEL",
-                        typSortBy:=ManageParameters.SearchParam_SortByTypes.Disabled,
+                        typSortBy:=ManageParameters.SearchParam_SortByTypes.ID,
                         sValue:=typUser.AuthorisationLevelID)
 
                 Dim decSpendLimit As Decimal = typParam.NumField1
@@ -339,11 +339,11 @@ Partial Public Class clsPurchaseOrder
             dtsTables = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTables)
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     For Each dtrRow As DataRow In dtsTables.Tables(0).Rows
                         ' MIN over a NULL receipt date yields NULL, and such rows are skipped
                         ' rather than warned about.
@@ -385,18 +385,18 @@ Partial Public Class clsPurchaseOrder
             sSQL &= "WHERE PurchaseOrderLine.ID = " & lOrigPurchaseOrderLineID &
                     " OR PurchaseOrderLine.OrigPurchaseOrderLineID = " & lOrigPurchaseOrderLineID
             sSQL &= " AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS",
-                                                                         2, ManageParameters.ReturnTypes.Name_ID, False)
+                                                                         2, ManageParameters.ReturnTypes.NumField1, False)
             sSQL &= " AND PurchaseOrder.ID <> " & lExceptID
 
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.TrueValue
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     If IsDBNull(ds.Tables(0).Rows(0).Item("QtyReceived")) = False Then
                         decReturn = CDec(ds.Tables(0).Rows(0).Item("QtyReceived"))
                     End If
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -425,10 +425,10 @@ Partial Public Class clsPurchaseOrder
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case DBConnector.TrueFalseErrorType.TrueValue
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     decReturn = CDec(ds.Tables(0).Rows(0).Item("QtyOrdered"))
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -467,7 +467,7 @@ Partial Public Class clsPurchaseOrder
             sSQL &= " INNER JOIN ProdAltUOM ON ProdAltUOM.ID = PurchaseOrderLine.ProductUOMID "
             sSQL &= " WHERE PurchaseOrder.OrderNo = " & typConnection.dbcConnector.Str2SQL(sOrderNo)
             sSQL &= " AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS",
-                                                                         2, ManageParameters.ReturnTypes.Name_ID, False)
+                                                                         2, ManageParameters.ReturnTypes.NumField1, False)
             sSQL &= " AND PurchaseOrder.ID < " & lCurrrentOrderID
             sSQL &= " AND QtyReceived <> 0 "
             ' The same product received at a different unit, cost, tax or promotion price gives a
@@ -478,7 +478,7 @@ Partial Public Class clsPurchaseOrder
             dtsTables = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTables)
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else

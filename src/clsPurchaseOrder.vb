@@ -212,15 +212,15 @@ Partial Public Class clsPurchaseOrder
             Dim dsDataSet As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataSet)
 
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException)
                     Exit Select
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     dLastUpdated = dsDataSet.Tables(0).Rows(0)("LastUpdated")
                     Exit Select
 
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     'It doesn't exist, so just exit.
                     Exit Select
 
@@ -276,11 +276,11 @@ Partial Public Class clsPurchaseOrder
 			Dim dsDataSet As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataSet)
 
-				Case TrueFalseErrorType.Error_
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException)
 					Return -1
 
-				Case TrueFalseErrorType.False_
+				Case TrueFalseErrorType.False
 					'Only interested in one bin location
                     If dsDataSet.Tables(0).Rows.Count > 1 Then
                         Return -1
@@ -289,7 +289,7 @@ Partial Public Class clsPurchaseOrder
                         Return lBinLocationID
                     End If
 
-				Case TrueFalseErrorType.True_
+				Case TrueFalseErrorType.True
 					Return -1
 
 			End Select
@@ -349,15 +349,15 @@ Partial Public Class clsPurchaseOrder
 			'20/10/2016 - TTP1038 - Don't update cost if it's a consignment type order
 			If (bEditingReceipted Or typPurchaseOrder._IsReceipt) And Not typPurchaseOrder._IsSundry And Not clsParamVar.GetEnum(typConnection, "PURCHASE_ORDER_TYPE", typPurchaseOrder.OrderTypeID) = ePurchaseOrderType.Consignment Then
 				If _typINVDefaults Is Nothing Then _typINVDefaults = New clsDefaultValueVar(typConnection, "INVENTORY_PRICING")
-				eCostUpdateMethod = clsCostUpdateMethodVar.GetEnumValue(Val(_typINVDefaults.GetValue("BUY_COST_UPDATE_METHOD")), typConnection)
+				eCostUpdateMethod = clsCostUpdateMethodVar.GetEnumValue(Val(_typINVDefaults.GetValue("BUY_COST_UPDATE_METHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue)), typConnection)
 				'07/11/2012 - TF4518 - Implement LastCost option
 				If eCostUpdateMethod = eCostUpdateMethod.Average OrElse eCostUpdateMethod = eCostUpdateMethod.LastCost Then bUpdateCost = True
 				' Whether freight is folded into product cost depends on the overseas or local
 				' default, chosen by the order's OverseasOrder flag.
 				If typPurchaseOrder.OverseasOrder Then
-					If CLng(Val(_typINVDefaults.GetValue("OVERSEAS_INC_FREIGHT"))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then bIncludeFreightInProductCost = True
+					If CLng(Val(_typINVDefaults.GetValue("OVERSEAS_INC_FREIGHT", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then bIncludeFreightInProductCost = True
 				Else
-					If CLng(Val(_typINVDefaults.GetValue("LOCAL_INC_FREIGHT"))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then bIncludeFreightInProductCost = True
+					If CLng(Val(_typINVDefaults.GetValue("LOCAL_INC_FREIGHT", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then bIncludeFreightInProductCost = True
 				End If
 			End If
 
@@ -484,15 +484,15 @@ Partial Public Class clsPurchaseOrder
             End If
             '18/10/2013 - TF2897
             '20/10/2016 - TTP1038 - Don't update cost if it's a consignment type order
-            If typPurchaseOrder._IsReceipt And Not bFromBackOrder And Not typPurchaseOrder._IsSundry And Not clsParamVar.GetEnum(typConnection, "PURCHASE_ORDER_TYPE", typPurchaseOrder.OrderTypeID, ManageParameters.ReturnTypes.Enum_Code) = ePurchaseOrderType.Consignment Then
+            If typPurchaseOrder._IsReceipt And Not bFromBackOrder And Not typPurchaseOrder._IsSundry And Not clsParamVar.GetEnum(typConnection, "PURCHASE_ORDER_TYPE", typPurchaseOrder.OrderTypeID, ManageParameters.ReturnTypes.NumField1) = ePurchaseOrderType.Consignment Then
                 If _typINVDefaults Is Nothing Then _typINVDefaults = New clsDefaultValueVar(typConnection, "INVENTORY_PRICING")
-                eCostUpdateMethod = clsCostUpdateMethodVar.GetEnumValue(Val(_typINVDefaults.GetValue("BUY_COST_UPDATE_METHOD")), typConnection)
+                eCostUpdateMethod = clsCostUpdateMethodVar.GetEnumValue(Val(_typINVDefaults.GetValue("BUY_COST_UPDATE_METHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue)), typConnection)
                 '07/11/2012 - TF4518 - Implement LastCost option
                 If eCostUpdateMethod = eCostUpdateMethod.Average OrElse eCostUpdateMethod = eCostUpdateMethod.LastCost Then bUpdateCost = True
                 If typPurchaseOrder.OverseasOrder Then
-                    If CLng(Val(_typINVDefaults.GetValue("OVERSEAS_INC_FREIGHT"))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then bIncludeFreightInProductCost = True
+                    If CLng(Val(_typINVDefaults.GetValue("OVERSEAS_INC_FREIGHT", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then bIncludeFreightInProductCost = True
                 Else
-                    If CLng(Val(_typINVDefaults.GetValue("LOCAL_INC_FREIGHT"))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then bIncludeFreightInProductCost = True
+                    If CLng(Val(_typINVDefaults.GetValue("LOCAL_INC_FREIGHT", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then bIncludeFreightInProductCost = True
                 End If
             End If
 
@@ -556,7 +556,7 @@ Partial Public Class clsPurchaseOrder
                 If bFromBackOrder Then
                     sSQL &= "SET @OrderNo = " & typConnection.dbcConnector.Str2SQL(typPurchaseOrder.OrderNo) & vbCrLf
 
-                ElseIf typPurchaseOrder._IsReceipt And Val(_typPODefaults.GetValue("PO_DIRECTPREFIX")) = clsYesNoVar.Yes(typConnection) Then
+                ElseIf typPurchaseOrder._IsReceipt And Val(_typPODefaults.GetValue("PO_DIRECTPREFIX", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.Yes(typConnection) Then
                     sSQL &= "SET @OrderNo = (" & clsCommonFunctions.GenerateNumber("PURCHASE_ORDER_DIRECT", typConnection) & ")" & vbCrLf
 
                 Else
@@ -577,7 +577,7 @@ Partial Public Class clsPurchaseOrder
                     ' object and the returned string.
                     sSQL = "SELECT OrderNo FROM PurchaseOrder WHERE ID = " & typPurchaseOrder.ID
                     dsDataSet = typConnection.dbcConnector.GetDataSet(sSQL)
-                    If typConnection.dbcConnector.DatasetIsEmpty(dsDataSet) = TrueFalseErrorType.False_ Then
+                    If typConnection.dbcConnector.DatasetIsEmpty(dsDataSet) = TrueFalseErrorType.False Then
                         typPurchaseOrder.OrderNo = dsDataSet.Tables(0).Rows(0)("OrderNo").ToString
                     End If
 

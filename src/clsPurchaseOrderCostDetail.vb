@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports DBConnector
 
 ''' <summary>
 ''' Data access and cost calculation for purchase order cost detail rows. SQL is built as text with
@@ -712,7 +713,7 @@ Public Class clsPurchaseOrderCostDetail
         InitialiseCosts = True
         Try
             Dim dtsCosts As DataSet
-            Dim lCostsUsedInvoices As Long = CLng(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.Codes))
+            Dim lCostsUsedInvoices As Long = CLng(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID))
             Dim sCondition As String = ""
             Dim typPOCostDetail As New cls_PurchaseOrderCostDetail
             Dim iRowIndex As Integer = 0

@@ -18,7 +18,7 @@ Public Class clsPurchaseOrderCostDetailTemplate
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.DBError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(iRow)
@@ -356,7 +356,7 @@ Public Class clsPurchaseOrderCostDetailTemplate
                     ' getdate().
                     typTemp.LastUpdated = dtmNow
                     typTemp.UpdatedByID = typConnection.chlHandler.UserID
-                    typTemp.Active = YesNoType.True
+                    typTemp.Active = YesNoType.Yes
                     If typTemp.ID > 0 Then
                         UpdatePurchaseOrderCostDetailTemplate(typTemp, typConnection)
                     Else

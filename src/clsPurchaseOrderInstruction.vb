@@ -32,7 +32,7 @@ Public Class clsPurchaseOrderInstruction
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 ' An empty dataset (IsTrue) matches no case. The new, unpopulated object is
                 ' returned without any error being reported.
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only row lRow is read. A row number past the end, or a null in any column
                     ' read without an IsDBNull check, raises an exception. The Catch handles it,
                     ' and the object comes back holding only the fields assigned before the
@@ -56,7 +56,7 @@ Public Class clsPurchaseOrderInstruction
                         If IsDBNull(.Item("UpdatedBy")) = False Then typPurchaseOrderInstruction.UpdatedBy = .Item("UpdatedBy")
                         If IsDBNull(.Item("LastUpdated")) = False Then typPurchaseOrderInstruction.LastUpdated = .Item("LastUpdated")
                     End With
-                Case DBConnector.TrueFalseErrorType.IsError
+                Case DBConnector.TrueFalseErrorType.Error
                     'Handle the error.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -416,7 +416,7 @@ Public Class clsPurchaseOrderInstruction
                 typConnection.dbcConnector.GetDataSet(sSQL)
             ' Only a failed read is reported. An empty result is returned as an empty dataset for
             ' the caller to check.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.IsError Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error Then
                 'Could not get the dataset. Decide what to do.
                 'Handle the error message.
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -462,12 +462,12 @@ Public Class clsPurchaseOrderInstruction
             ' Every outcome returns inside this Select. The final Return False is reached only
             ' after an exception.
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.IsError
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.IsTrue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     ' TOP 2 in the code and description searches exists for this check. A second
                     ' row means the value is ambiguous, so nothing is filled in and False is
                     ' returned instead of picking one match.

@@ -362,7 +362,7 @@ Public Class clsPurchaseOrderLabTest
             Dim typDS As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             ' Only an Err result counts as failure; an empty result still yields a view over its
             ' first table.
-            If typConnection.dbcConnector.DatasetIsEmpty(typDS) = TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(typDS) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
             Else
                 dtv = New DataView(typDS.Tables(0))

@@ -224,7 +224,7 @@ Public Class clsPurchaseOrderLine
                 _typPURCHASEORDERDefaults = New clsDefaultValueVar(typConnection, "PURCHASE_ORDER")
             ' The flag is private and shared and is never set back to False, so once on it
             ' stays on for the process.
-            If Val(_typPURCHASEORDERDefaults.GetValue("SHOW_SUPPLIER_PRODUCT_PURCHASE_COSTS")) = CType(clsYesNoVar.GetValue(typConnection, YesNoType.Yes), Double) Then
+            If Val(_typPURCHASEORDERDefaults.GetValue("SHOW_SUPPLIER_PRODUCT_PURCHASE_COSTS", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CType(clsYesNoVar.GetValue(typConnection, YesNoType.Yes), Double) Then
                 _bShowSupplierProductCosts = True
             End If
 
@@ -236,7 +236,7 @@ Public Class clsPurchaseOrderLine
             If _typProdPricingDefault Is Nothing Then _
                 _typProdPricingDefault = New clsDefaultValueVar(typConnection, "PRODUCT_COST")
             ' ' Get the maximum no. of decimals allowed for price cost
-            intCostDecimals = Val(_typProdPricingDefault.GetValue("COST_PRECISION_RESULT"))
+            intCostDecimals = Val(_typProdPricingDefault.GetValue("COST_PRECISION_RESULT", clsDefaultValueVar.EnumReturnValue.DefaultValue))
             ' A precision of 0 or above 6 falls back to 6 decimals. For example, 4 stays 4 and
             ' 8 becomes 6.
             If intCostDecimals = 0 Or intCostDecimals > 6 Then
@@ -393,7 +393,7 @@ Public Class clsPurchaseOrderLine
 
                             ' Skipped for the order type with base id 10, which the rest of
                             ' the save treats as In Transit.
-                            If Not CLng(clsParamVar.GetNumericValue(typConnection, "PURCHASE_ORDER_TYPE", , typPurchaseOrder.OrderTypeID, ManageParameters.ReturnTypes.Base_Id)) = 10 Then
+                            If Not CLng(clsParamVar.GetNumericValue(typConnection, "PURCHASE_ORDER_TYPE", ManageParameters.ReturnTypes.ID, typPurchaseOrder.OrderTypeID, ManageParameters.ReturnTypes.NumField1)) = 10 Then
                                 sSQLStatement = "UPDATE Product SET "
                                 sSQLStatement = sSQLStatement & "LastLandedCost = " & decTotalLandedCost
                                 sSQLStatement = sSQLStatement & ", LastSupplierID = " & typPurchaseOrder.SupplierID
@@ -725,7 +725,7 @@ UpdateExtMovement_Exit:
             ' ' Get the maximum no. of decimals allowed for price cost
             If _typProdPricingDefault Is Nothing Then _
                 _typProdPricingDefault = New clsDefaultValueVar(typConnection, "PRODUCT_COST")
-            intCostDecimals = Val(_typProdPricingDefault.GetValue("COST_PRECISION_RESULT"))
+            intCostDecimals = Val(_typProdPricingDefault.GetValue("COST_PRECISION_RESULT", clsDefaultValueVar.EnumReturnValue.DefaultValue))
             If intCostDecimals = 0 Or intCostDecimals > 6 Then
                 intCostDecimals = 6
             End If
@@ -782,7 +782,7 @@ UpdateExtMovement_Exit:
 
             ' An error aborts the routine. An empty result skips the loop and returns True
             ' without touching any cost.
-            If typConnection.dbcConnector.DatasetIsEmpty(dsT) = DBConnector.TrueFalseErrorType.Error_Occurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsT) = DBConnector.TrueFalseErrorType.Error Then
                 Return False
             End If
             strSQL = ""
@@ -981,7 +981,7 @@ UpdateExtMovement_Exit:
                 dsT = typConnection.dbcConnector.GetDataSet(strSQL)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsT)
-                    Case DBConnector.TrueFalseErrorType.Error_Occurred
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                             typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Case DBConnector.TrueFalseErrorType.False
@@ -1239,7 +1239,7 @@ UpdateExtMovement_Exit:
             ' ' Get the maximum no. of decimals allowed for price cost
             If _typProdPricingDefault Is Nothing Then _
                 _typProdPricingDefault = New clsDefaultValueVar(typConnection, "PRODUCT_COST")
-            intCostDecimals = Val(_typProdPricingDefault.GetValue("COST_PRECISION_RESULT"))
+            intCostDecimals = Val(_typProdPricingDefault.GetValue("COST_PRECISION_RESULT", clsDefaultValueVar.EnumReturnValue.DefaultValue))
             ' In this routine a precision of 0 or above 6 falls back to 2 decimals.
             If intCostDecimals = 0 Or intCostDecimals > 6 Then
                 intCostDecimals = 2
@@ -1408,7 +1408,7 @@ UpdateExtMovement_Exit:
                         strSQL = strSQL & " WHERE SalesOrder.ID = " & typPurchaseOrder.SalesOrderID
                         dsBulk = typConnection.dbcConnector.GetDataSet(strSQL)
                         Select Case typConnection.dbcConnector.DatasetIsEmpty(dsBulk)
-                            Case DBConnector.TrueFalseErrorType.Error_Occurred
+                            Case DBConnector.TrueFalseErrorType.Error
                                 Return False
                             Case DBConnector.TrueFalseErrorType.False
                                 lLocationID = dsBulk.Tables(0).Rows(0).Item("StkTransferAdjustmentsLocationID")
@@ -2067,7 +2067,7 @@ UpdateExtMovement_Exit:
             dsLines = typConnection.dbcConnector.GetDataSet(sSQL)
             fillResult = typConnection.dbcConnector.DatasetIsEmpty(dsLines)
 
-            If fillResult = DBConnector.TrueFalseErrorType.Error_Occurred Then
+            If fillResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                    typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Else
@@ -2109,7 +2109,7 @@ UpdateExtMovement_Exit:
             dsT = typConnection.dbcConnector.GetDataSet(strSQL)
             fillResult = typConnection.dbcConnector.DatasetIsEmpty(dsT)
 
-            If fillResult = DBConnector.TrueFalseErrorType.Error_Occurred Then
+            If fillResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                    typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Else
@@ -2146,7 +2146,7 @@ UpdateExtMovement_Exit:
             dsT = typConnection.dbcConnector.GetDataSet(strSQL)
             fillResult = typConnection.dbcConnector.DatasetIsEmpty(dsT)
 
-            If fillResult = DBConnector.TrueFalseErrorType.Error_Occurred Then
+            If fillResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                    typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Else

@@ -20,7 +20,7 @@ Public Class clsPurchaseOrderShippingDetail
             ' Only Unknown and False are handled. True, meaning an empty dataset, falls through
             ' and leaves the blank object untouched.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Unknown
+                Case TrueFalseErrorType.Error
                     ' The connector could not tell whether the dataset is empty, so its stored
                     ' error is reported and the blank object is returned.
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)

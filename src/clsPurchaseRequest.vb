@@ -32,7 +32,7 @@ Public Class clsPurchaseRequest
             ' with no message.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.NoError
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typPurchaseRequest.ID = CLng(.Item("ID"))
                         typPurchaseRequest.RequestNo = .Item("RequestNo").ToString
@@ -63,10 +63,10 @@ Public Class clsPurchaseRequest
                         If Not IsDBNull(.Item("LastUpdated")) Then typPurchaseRequest.LastUpdated = CDate(.Item("LastUpdated"))
                     End With
 
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
 
             End Select
         Catch ex As Exception
@@ -157,7 +157,7 @@ Public Class clsPurchaseRequest
                 'Read the request number back, in case it has been incremented
                 sSQL = "SELECT RequestNo FROM PurchaseRequest WHERE ID = " & typPurchaseRequest.ID
                 Dim dstPurchaseRequest As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
-                If typConnection.dbcConnector.DatasetIsEmpty(dstPurchaseRequest) = TrueFalseErrorType.NoError Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dstPurchaseRequest) = TrueFalseErrorType.False Then
                     ' If the read-back finds nothing, RequestNo keeps whatever value the caller
                     ' passed in.
                     typPurchaseRequest.RequestNo = dstPurchaseRequest.Tables(0).Rows(0).Item("RequestNo").ToString
@@ -459,14 +459,14 @@ Public Class clsPurchaseRequest
             dstDataset = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstDataset)
 
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     Return False
 
-                Case TrueFalseErrorType.NoError
+                Case TrueFalseErrorType.False
                     ' Two rows mean the code is ambiguous, so nothing is picked and the ByRef
                     ' values are left unchanged.
                     If dstDataset.Tables(0).Rows.Count > 1 Then
@@ -568,13 +568,13 @@ Public Class clsPurchaseRequest
                 ' True_ means another user holds the lock, and lngLockedByUserID is filled in for
                 ' the message. Error_ returns False with no message from this method.
                 Select Case clsRecordLock.CheckLock(udtRecordLock, False, typConnection, lngLockedByUserID, "", False, False, 0)
-                    Case TrueFalseErrorType.True_
+                    Case TrueFalseErrorType.True
                         typConnection.chlHandler.MLMsg_Handler("stdRecordLocked_2", MsgBoxStyle.Exclamation, _
                                                                New String() {_sLockTypeDesc, _
                                                                 typPurchaseRequest.RequestNo, _
                                                                 lngLockedByUserID})
                         Return False
-                    Case TrueFalseErrorType.Error_
+                    Case TrueFalseErrorType.Error
                         Return False
                 End Select
             End If
@@ -685,13 +685,13 @@ Public Class clsPurchaseRequest
                 udtRecordLock = clsRecordLock.Populate(_lLockTypeID, lPurchaseRequestID, typConnection, "")
 
                 Select Case clsRecordLock.CheckLock(udtRecordLock, False, typConnection, lngLockedByUserID, "", False, False, 0)
-                    Case TrueFalseErrorType.True_
+                    Case TrueFalseErrorType.True
                         typConnection.chlHandler.MLMsg_Handler("stdRecordLocked_2", MsgBoxStyle.Exclamation, _
                                                                New String() {_sLockTypeDesc, _
                                                                 typPurchaseRequest.RequestNo, _
                                                                 lngLockedByUserID})
                         Return False
-                    Case TrueFalseErrorType.Error_
+                    Case TrueFalseErrorType.Error
                         Return False
                 End Select
             End If

@@ -365,7 +365,7 @@ Public Class clsPurchaseRequestLine
 		Try
 			' Sundry is decided by comparing RequestTypeID with the parameter value for the sundry
 			' type. It selects the sundry branch of the grid SQL.
-			Dim bIsSundry As Boolean = (typPurchaseRequest.RequestTypeID = clsPurchaseRequestVar.GetTypeValue(ePurchaseRequestType.SundryRequest, typConnection, ManageParameters.ReturnTypes.xValue))
+			Dim bIsSundry As Boolean = (typPurchaseRequest.RequestTypeID = clsPurchaseRequestVar.GetTypeValue(ePurchaseRequestType.SundryRequest, typConnection, ManageParameters.ReturnTypes.ID))
 
 			Dim dtvPurchaseRequestLines As DataView = clsPurchaseRequestLine.GetPurchaseRequestLines(typPurchaseRequest.ID, bIsSundry, typConnection)
 			Dim typPurchaseRequestLine As cls_PurchaseRequestLine
@@ -607,7 +607,7 @@ Public Class clsPurchaseRequestLine
 			End If
 
 			sSQL = sSQL & " UPDATE PurchaseRequestLine "
-			sSQL = sSQL & "    SET LineStatusID = " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Completed, typConnection, ManageParameters.ReturnTypes.xValue)
+			sSQL = sSQL & "    SET LineStatusID = " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID)
 			sSQL = sSQL & "      , PurchaseOrderID = " & lPurchaseOrderID
 			sSQL = sSQL & " WHERE ID = " & lPurchaseRequestLineID
 
@@ -619,13 +619,13 @@ Public Class clsPurchaseRequestLine
 			' yields NULL, NOT EXISTS is true, and the header UPDATE below matches no row.
 			sSQL = sSQL & " " & vbTab & "(" & vbTab & "SELECT PurchaseRequestID FROM PurchaseRequestLine WHERE ID = " & lPurchaseRequestLineID & " )"
 			sSQL = sSQL & " " & vbTab & "AND LineStatusID IN "
-			sSQL = sSQL & " " & vbTab & "( " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Entered, typConnection, ManageParameters.ReturnTypes.xValue)
-			sSQL = sSQL & "   , " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Approved, typConnection, ManageParameters.ReturnTypes.xValue) & " ) "
+			sSQL = sSQL & " " & vbTab & "( " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
+			sSQL = sSQL & "   , " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID) & " ) "
 			sSQL = sSQL & " ) "
 
 			sSQL = sSQL & " " & vbTab & "BEGIN "
 			sSQL = sSQL & "     UPDATE PurchaseRequest "
-			sSQL = sSQL & "       SET StatusID = " & clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Completed, typConnection, ManageParameters.ReturnTypes.xValue)
+			sSQL = sSQL & "       SET StatusID = " & clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID)
 			sSQL = sSQL & "     WHERE ID = (SELECT PurchaseRequestID FROM PurchaseRequestLine WHERE ID = " & lPurchaseRequestLineID & " )"
 			sSQL = sSQL & " " & vbTab & "END "
 

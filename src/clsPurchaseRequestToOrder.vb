@@ -34,7 +34,7 @@ Public Class clsPurchaseRequestToOrder
             ' object unfilled.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' lRow must be within the row count; a higher value throws, is caught below,
                     ' and the blank object is returned.
@@ -569,10 +569,10 @@ Public Class clsPurchaseRequestToOrder
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' Two rows mean the code or description is not unique. False is returned, and
                     ' the ByRef values are left as they were passed in.

@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports CentralHandlerLibrary.CentralHandler
 
 ''' <summary>
@@ -110,7 +110,7 @@ Public Class clsPutAway
             ' reapply blocks test the same conditions, so they never use an empty one.
             If bReturnValue And typWMS_PutAway.BatchCardID > 0 And bIsIssue Then
                 typBatchCard = clsBatchCard.GetFML_BatchCard(typWMS_PutAway.BatchCardID, typConnection)
-                bReturnValue = clsBatchCard.RollbackCommitments(typBatchCard.ID, typBatchCard.WarehouseID, , typConnection)
+                bReturnValue = clsBatchCard.RollbackCommitments(typBatchCard.ID, typBatchCard.WarehouseID, False, typConnection)
             End If
 
             ' Lines and bins must be saved between the rollback of commitments and their
@@ -124,7 +124,7 @@ Public Class clsPutAway
             End If
 
             If bReturnValue And typWMS_PutAway.BatchCardID > 0 And bIsIssue Then
-                bReturnValue = clsBatchCard.ReApplyCommittments(typBatchCard.ID, , typBatchCard.WarehouseID, typConnection)
+                bReturnValue = clsBatchCard.ReApplyCommittments(typBatchCard.ID, False, typBatchCard.WarehouseID, typConnection)
             End If
 
             ' A failed commit also sets bReturnValue False and triggers the rollback below.
@@ -208,7 +208,7 @@ Public Class clsPutAway
 
             If bReturnValue And typWMS_PutAway.BatchCardID > 0 And bIsIssue Then
                 typBatchCard = clsBatchCard.GetFML_BatchCard(typWMS_PutAway.BatchCardID, typConnection)
-                bReturnValue = clsBatchCard.RollbackCommitments(typBatchCard.ID, typBatchCard.WarehouseID, , typConnection)
+                bReturnValue = clsBatchCard.RollbackCommitments(typBatchCard.ID, typBatchCard.WarehouseID, False, typConnection)
             End If
 
             If bReturnValue Then bReturnValue = clsPutAwayLine.SavePutAwayLines(typWMS_PutAway, typConnection)
@@ -220,7 +220,7 @@ Public Class clsPutAway
             End If
 
             If bReturnValue And typWMS_PutAway.BatchCardID > 0 And bIsIssue Then
-                bReturnValue = clsBatchCard.ReApplyCommittments(typBatchCard.ID, , typBatchCard.WarehouseID, typConnection)
+                bReturnValue = clsBatchCard.ReApplyCommittments(typBatchCard.ID, False, typBatchCard.WarehouseID, typConnection)
             End If
 
             If bReturnValue Then bReturnValue = typConnection.dbcConnector.CommitTransaction()
@@ -270,13 +270,13 @@ Public Class clsPutAway
 
                     ' Any result other than False, whether locked or an error, refuses the cancel.
                     ' strError supplies the text for the message.
-                    If clsRecordLock.CheckLock(typConnection.prmParameters.GetParamID( _
+                    If clsRecordLock.CheckLock(CLng(typConnection.prmParameters.GetParamID( _
                                                "RECORD_LOCK_TYPE", _
-                                               ManageParameters.SearchParam_Types.License, _
+                                               ManageParameters.SearchParam_Types.NumField1, _
                                                142, _
-                                               ManageParameters.SearchParam_SortByTypes.OrderByCode), _
+                                               ManageParameters.SearchParam_SortByTypes.Code)), _
                                                lPutAwayID, _
-                                               , _
+                                               False, _
                                                typConnection, _
                                                strError) <> TrueFalseErrorType.False Then
                         Call typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, New String() {strError})

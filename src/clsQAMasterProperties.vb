@@ -25,8 +25,8 @@ Public Class clsQAMasterProperties
             Dim Err As DBConnector.TrueFalseErrorType
             ' Only a result other than True_ or Error_ reaches the field copy.
             Err = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If Not (Err = DBConnector.TrueFalseErrorType.Error_) Then
-                If Err = DBConnector.TrueFalseErrorType.True_ Then
+            If Not (Err = DBConnector.TrueFalseErrorType.Error) Then
+                If Err = DBConnector.TrueFalseErrorType.True Then
                     Exit Function
                 End If
                 With dtsDataset.Tables(0).Rows(iRow)
@@ -363,7 +363,7 @@ Public Class clsQAMasterProperties
     ''' all nine columns set here, or the add is reported and skipped. Without a data source it does
     ''' nothing.
     ''' </summary>
-    Public Shared Sub AddNewPropertyDataLine(gdvGrid As LANTAVIAGrid.XtraDBGridView, typQAPropLine As cls_QA_PropertyValueLine, typConnection As clsConnectionVars)
+    Public Shared Sub AddNewPropertyDataLine(gdvGrid As ICSGrid.XtraDBGridView, typQAPropLine As cls_QA_PropertyValueLine, typConnection As clsConnectionVars)
         Try
             Dim dvwView As System.Data.DataView
             ' A data source that is not a DataView throws here and is reported.
@@ -394,7 +394,7 @@ Public Class clsQAMasterProperties
     ''' <summary>
     ''' Appends a blank line numbered after the current row count of the table.
     ''' </summary>
-    Public Shared Sub AddNewPropertyLine(gdvGrid As LANTAVIAGrid.XtraDBGridView, typConnection As clsConnectionVars)
+    Public Shared Sub AddNewPropertyLine(gdvGrid As ICSGrid.XtraDBGridView, typConnection As clsConnectionVars)
         Try
             Dim dvwView As System.Data.DataView
             dvwView = CType(gdvGrid.DataSource, System.Data.DataView)
@@ -418,7 +418,7 @@ Public Class clsQAMasterProperties
     ''' that row. A property already on any line is rejected with a message. Filling the last row
     ''' appends a new blank line.
     ''' </summary>
-    Public Shared Sub LoadPropertyDetails(gdvGrid As LANTAVIAGrid.XtraDBGridView, bAlwaysBrowse As Boolean, typConnection As clsConnectionVars)
+    Public Shared Sub LoadPropertyDetails(gdvGrid As ICSGrid.XtraDBGridView, bAlwaysBrowse As Boolean, typConnection As clsConnectionVars)
         Try
             Dim typMasterProperty As New cls_QA_MasterProperties
             Dim dvwView As System.Data.DataView
@@ -426,7 +426,7 @@ Public Class clsQAMasterProperties
             Dim iCurrentRow As Integer
             ' Taken before the lookup and later used as an index into the DataView, so grid rows
             ' and view rows must line up.
-            iCurrentRow = CType(gdvGrid.GridControl, LANTAVIAGrid.XtraDBGrid).CurrentRowIndex
+            iCurrentRow = CType(gdvGrid.GridControl, ICSGrid.XtraDBGrid).CurrentRowIndex
             atbPropertyCode.CentralHandler = typConnection.chlHandler
             atbPropertyCode.MenuName = "mnuQA_MasterProperties_Listbox"
             atbPropertyCode.ParamName = ""
@@ -480,7 +480,7 @@ Public Class clsQAMasterProperties
                         End If
                     End With
                     ' Refresh so the grid shows the values written straight into the view.
-                    CType(gdvGrid.GridControl, LANTAVIAGrid.XtraDBGrid).RefreshDataSource()
+                    CType(gdvGrid.GridControl, ICSGrid.XtraDBGrid).RefreshDataSource()
                 End If
             End If
         Catch exError As Exception

@@ -21,15 +21,15 @@ Public Class clsQA_PropertySet
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBC_ERROR
+                Case TrueFalseErrorType.Error
                     With typConnection
                         .chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, _
                             .dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     End With
 
-                Case DBC_EMPTY
+                Case TrueFalseErrorType.True
                     Return typQA_PropertySet
-                Case DBC_NOT_EMPTY
+                Case TrueFalseErrorType.False
                     Dim r As DataRow
                     r = dtsDataset.Tables(0).Rows(iRow)
                     With typQA_PropertySet
@@ -383,12 +383,12 @@ Public Class clsQA_PropertySet
             sSQL &= " FROM [QA_PropertySet] QA_PS "
 
             ' A lookup by ID does not filter on Active. A lookup by code matches active sets only.
-            If eSearch = eSearchField.FromID Then
+            If eSearch = eSearchField.ID Then
                 sSQL &= " WHERE QA_PS.[ID] = " & lID
             Else
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case eSearchField.FromCode
+                    Case eSearchField.Code
                         sSQL &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 End Select
                 sSQL &= " AND Active = 1"
@@ -398,13 +398,13 @@ Public Class clsQA_PropertySet
             Dim dts As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dts)
-                Case DBC_ERROR
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                     chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case DBC_EMPTY
+                Case TrueFalseErrorType.True
                     Return False
-                Case DBC_NOT_EMPTY
+                Case TrueFalseErrorType.False
                     'Validate that we have the right row
                     If dts.Tables(0).Rows.Count > 1 Then Return False
                     sCode = dts.Tables(0).Rows(0).Item("Code").ToString

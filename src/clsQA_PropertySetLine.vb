@@ -109,12 +109,12 @@ Public Class clsQA_PropertySetLine
 
             ' DatasetIsEmpty reports three states; on error the connector holds the exception,
             ' which is passed on to the handler.
-            If teDatasetStatus = TrueFalseErrorType.ErrorHasOccured Then
+            If teDatasetStatus = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return po_QA_PropertySetLine
             End If
 
-            If teDatasetStatus = TrueFalseErrorType.TrueStatus Then
+            If teDatasetStatus = TrueFalseErrorType.True Then
                 'dataset is empty, just return a new line object
                 Return po_QA_PropertySetLine
             End If

@@ -16,7 +16,7 @@ Public Class clsQA_PropertyValue
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.False_DataExist
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(iRow)
                         Populate_QA_PropertyValue.ID = CLng(.Item("ID"))
                         Populate_QA_PropertyValue.ProductID = CLng(.Item("ProductID"))
@@ -39,7 +39,7 @@ Public Class clsQA_PropertyValue
                         Populate_QA_PropertyValue.Active = CType(.Item("Active"), YesNoType)
                     End With
 
-                Case TrueFalseErrorType.Err_Exists
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -92,16 +92,16 @@ Public Class clsQA_PropertyValue
             dtsSearch = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSearch)
-                Case TrueFalseErrorType.Err_Exists
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.False_DataExist
+                Case TrueFalseErrorType.False
                     typQA_PropertyValue.ID = CLng(dtsSearch.Tables(0).Rows(0).Item("ID"))
                     Return True
 
                 ' A query error is reported but falls through to return False, the same as "not
                 ' found". Callers such as SaveQAPropertyValue would then take the insert path.
-                Case TrueFalseErrorType.False_Empty
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -463,7 +463,7 @@ Public Class clsQA_PropertyValue
             dtsSupplierProduct = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim typWMS_SupplierProduct As cls_WMS_SupplierProduct
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSupplierProduct)
-                Case TrueFalseErrorType.False_DataExist
+                Case TrueFalseErrorType.False
                     Dim oResponse As MsgBoxResult = MsgBoxResult.Retry
                     ' The count uses the table's default view, which has no filter set here, so it
                     ' equals the row count.
@@ -515,10 +515,10 @@ Public Class clsQA_PropertyValue
                         Loop
                         Return False
                     End If
-                Case TrueFalseErrorType.False_Empty
+                Case TrueFalseErrorType.True
                     lFoundSupplierID = 0
                     Return True
-                Case TrueFalseErrorType.Err_Exists
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 

@@ -13,7 +13,7 @@ Public Class cls_QA_PropertyValue
   Public EnteredDate As Date
   Public LastUserID As Long
   Public LastUpdated As Date
-  Public Active As YesNoType = YesNoType.DB_Yes
+  Public Active As YesNoType = YesNoType.Yes
   ''' <summary>
   ''' The list is created here, so Lines is never Nothing on a new instance.
   ''' </summary>

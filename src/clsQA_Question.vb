@@ -389,7 +389,7 @@ Public Class clsQA_Question
           Case AdvancedTextBox.eSearchField.CODE : sSQL &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
         End Select
-        sSQL &= " AND Active = " & DBConnector.YesNoType.YES
+        sSQL &= " AND Active = " & DBConnector.YesNoType.Yes
       End If
 
       dstDataset = chlHandler.DatabaseObject.GetDataSet(sSQL)

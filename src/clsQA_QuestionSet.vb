@@ -328,12 +328,12 @@ Public Class clsQA_QuestionSet
       sSQL += ", [QA_QuestionSet].[Code] "
       sSQL += ", [QA_QuestionSet].[Description] "
       sSQL += " FROM [QA_QuestionSet] "
-      If eSearch = eSearchField.Search_By_ID Then
+      If eSearch = eSearchField.ID Then
         sSQL += " WHERE [QA_QuestionSet].[ID] = " & lID
       Else
         sSQL += " WHERE "
         Select Case eSearch
-          Case eSearchField.Search_By_Code : sSQL += " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
+          Case eSearchField.Code : sSQL += " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
         End Select
         sSQL += " AND Active = " & 1
       End If

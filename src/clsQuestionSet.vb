@@ -1,5 +1,5 @@
 Imports AdvancedTextBox
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports System.Reflection
 
 ''' <summary>
@@ -20,7 +20,7 @@ Public Class clsQuestionSet
         Try
             ' Throw exception if the dataset is empty
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Exception
+                Case TrueFalseErrorType.Error
                     ' Raise the error message
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
@@ -332,7 +332,7 @@ Public Class clsQuestionSet
 
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Exception
+                Case TrueFalseErrorType.Error
                     ' Raise the error message
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
@@ -369,12 +369,12 @@ Public Class clsQuestionSet
             sSQL &= " FROM [TMS_QuestionSet] "
 
             ' Add the search condition, if any
-            If eSearch = eSearchField.FieldID Then
+            If eSearch = eSearchField.ID Then
                 sSQL &= " WHERE [TMS_QuestionSet].[ID] = " & lID
             Else
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case eSearchField.FieldCode
+                    Case eSearchField.Code
                         sSQL &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
                 End Select
@@ -387,7 +387,7 @@ Public Class clsQuestionSet
 
             ' Throw exception if the dataset is empty
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Exception
+                Case TrueFalseErrorType.Error
                     ' Raise the error message
                     chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return False

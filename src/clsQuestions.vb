@@ -20,11 +20,11 @@ Public Class clsQuestion
             ' On an empty dataset or an error, the caller gets the default object: ID 0, empty
             ' strings, Active Yes, AnswerRequiredFlag No.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     '  Not interested if the dataset is empty;  we just won't populate any feedback
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' Only the one row at lRow is read, by default the first. Later rows of a
                     ' multi-row result are ignored.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -265,11 +265,11 @@ Public Class clsQuestion
             Dim dtsDataSet As DataSet = typConnection.dbcConnector.GetDataSet(sFROM)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     Return True 'record found
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Return False 'no records found
             End Select
         Catch Excep As Exception
@@ -302,7 +302,7 @@ Public Class clsQuestion
             Else
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case eSearchField.Name
+                    Case eSearchField.Code
                         sSQL &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                     Case Else
                 End Select
@@ -312,12 +312,12 @@ Public Class clsQuestion
             Dim dtsTMS_Question As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsTMS_Question)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' TOP 2 is enough to tell one match from several. An ambiguous code leaves the
                     ' search box unfilled instead of picking one row.
                     If dtsTMS_Question.Tables(0).Rows.Count > 1 Then

@@ -11,9 +11,9 @@ Public Class clsRMS_Actions
         Try
             ' An empty dataset falls through both cases and the new, unfilled object is returned.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.IsError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.IsFalse
+                Case DBConnector.TrueFalseErrorType.False
                     Dim dtrRow As DataRow
 
                     ' lRow must be a valid index into the first table; PopulateActions passes grid
@@ -318,7 +318,7 @@ Public Class clsRMS_Actions
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.IsError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 ' Both empty and filled results reach this branch, so the grid always gets a view;
                 ' Nothing is returned only on error.
@@ -389,7 +389,7 @@ Public Class clsRMS_Actions
             gcmlFunction.MakeDefault(dtsData, "")
 
             'Error reading the entries
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.IsError Then Return False
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error Then Return False
 
             With dtsData.Tables(0)
                 'Check and fill all actions

@@ -15,9 +15,9 @@ Public Class clsRMS_Contents
             Dim dbError As DBConnector.TrueFalseErrorType
             dbError = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-            If dbError = DBConnector.TrueFalseErrorType.True_Error Then
+            If dbError = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-            ElseIf dbError = DBConnector.TrueFalseErrorType.None_Error Then
+            ElseIf dbError = DBConnector.TrueFalseErrorType.False Then
                 ' lRow is converted with CInt. A row index past the end throws, is reported, and
                 ' the new empty object is returned.
                 rowRMS_Contents = dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -357,7 +357,7 @@ Public Class clsRMS_Contents
             dtsDataset = typConnection.dbcConnector.GetDataSet(strSQL)
 
             ' Only True_Error is treated as failure; every other result gets a DataView.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.True_Error Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsDataset, "") ' Reset to Default Language
@@ -434,7 +434,7 @@ Public Class clsRMS_Contents
             ' applies SetDefault to the dataset it returns.
             gcmlFunction.MakeDefault(dtsDataset, "")
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.True_Error Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error Then
                 Return False
             End If
 

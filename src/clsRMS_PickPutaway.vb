@@ -142,7 +142,7 @@ Public Class clsRMS_PickPutaway
 				sSQL += "  " & .RecordID
 				sSQL += ", " & .PickPutawayType
 				sSQL += ", " & .ParentResID
-				sSQL += ", " & ePickPutawayStatus.Open
+				sSQL += ", " & eRMS_PickPutawayStatus.Open
          sSQL += ", " & .PrevRecStatusID
          sSQL += " ) "
 			End With
@@ -177,7 +177,7 @@ Public Class clsRMS_PickPutaway
          sSQL += "      RMS_Reservations.RecordID " & vbNewLine
          sSQL += "    , " & .PickPutawayType & vbNewLine
          sSQL += "    , " & .ParentResID & vbNewLine
-         sSQL += "    , " & ePickPutawayStatus.Open & vbNewLine
+         sSQL += "    , " & eRMS_PickPutawayStatus.Open & vbNewLine
          sSQL += "    , RMS_Records.CurStatusID "
          sSQL += "  FROM RMS_Reservations " & vbNewLine
          sSQL += "  INNER JOIN dbo.RMS_GetDescendants(" & .RecordID & ", 0) AS Descendants "
@@ -216,11 +216,11 @@ Public Class clsRMS_PickPutaway
 				sSQL += " VALUES "
 				sSQL += " ( "
 				sSQL += "  " & .RecordID
-				sSQL += ", " & ePickPutawayType.Transfer
+				sSQL += ", " & eRMS_PickPutawayType.Transfer
 				' sSQL_TransferID is placed in the text exactly as given, so it may be a
 				' number or any SQL expression that is valid here.
 				sSQL += ", " & sSQL_TransferID
-				sSQL += ", " & ePickPutawayStatus.Open
+				sSQL += ", " & eRMS_PickPutawayStatus.Open
          sSQL += ", " & .PrevStatusID
          sSQL += " ) "
 			End With
@@ -251,9 +251,9 @@ Public Class clsRMS_PickPutaway
        sSQL += " ) " & vbNewLine
 			sSQL += "  SELECT " & vbNewLine
 			sSQL += "      RMS_Transfers.RecordID " & vbNewLine
-			sSQL += "    , " & ePickPutawayType.Transfer & vbNewLine
+			sSQL += "    , " & eRMS_PickPutawayType.Transfer & vbNewLine
 			sSQL += "    , RMS_Transfers.ID " & vbNewLine
-			sSQL += "    , " & ePickPutawayStatus.Open & vbNewLine
+			sSQL += "    , " & eRMS_PickPutawayStatus.Open & vbNewLine
        sSQL += "    , RMS_Records.CurStatusID "
        sSQL += " FROM  RMS_Transfers " & vbNewLine
        sSQL += " INNER JOIN RMS_Records ON RMS_Records.ID = RMS_Transfers.RecordID " & vbNewLine
@@ -287,7 +287,7 @@ Public Class clsRMS_PickPutaway
 				sSQL += "     Descendants.RecordID " & vbNewLine
 				sSQL += "    , " & .PickPutawayType & vbNewLine
 				sSQL += "    , " & .ParentResID & vbNewLine
-				sSQL += "    , " & ePickPutawayStatus.Open & vbNewLine
+				sSQL += "    , " & eRMS_PickPutawayStatus.Open & vbNewLine
 				sSQL += "    , Records.CurStatusID " & vbNewLine
 				sSQL += " FROM dbo.RMS_GetDescendants(" & .RecordID & ",0) AS Descendants " & vbNewLine
 				sSQL += " INNER JOIN RMS_Records AS Records ON Records.ID = Descendants.RecordID " & vbNewLine
@@ -657,7 +657,7 @@ Public Class clsRMS_PickPutaway
            sSQL += "  " & .RecordID
            sSQL += ", " & 0
            sSQL += ", 0 "
-           sSQL += ", " & ePickPutawayStatus.Open
+           sSQL += ", " & eRMS_PickPutawayStatus.Open
            sSQL += ", " & clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.Receipted, typConnection)
          End With
          sSQL += " ) " & vbNewLine

@@ -24,9 +24,9 @@ Public Class clsRMS_Records
 			' DatasetIsEmpty distinguishes an empty result, data, and a failed query.
 			Dim SQLResult As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 			Select Case SQLResult
-				Case TrueFalseErrorType.Empty
+				Case TrueFalseErrorType.True
 					'Return empty typClass
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					' Only row lRow of the first table is read. Callers that fetch TOP 2 still get
 					' just the first row.
 					With dtsDataset.Tables(0).Rows(lRow)
@@ -589,10 +589,10 @@ Public Class clsRMS_Records
 									  vbCritical)
 					GetDetails = False
 					Exit Function
-				Case TrueFalseErrorType.Empty
+				Case TrueFalseErrorType.True
 					GetDetails = False
 					Exit Function
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					If dtsDataset.Tables(0).Rows.Count > 1 Then
 						GetDetails = False
 						Exit Function
@@ -632,9 +632,9 @@ Public Class clsRMS_Records
 										  .GetErrorException, _
 										  vbCritical)
 
-					Case TrueFalseErrorType.Empty
+					Case TrueFalseErrorType.True
 						'Return empty typClass
-					Case TrueFalseErrorType.NotEmpty
+					Case TrueFalseErrorType.False
 						GetRecordNo = dtsDataset.Tables(0).Rows(0).Item("RecordNo").ToString
 					Case Else
 						'Return New empty typClass
@@ -668,9 +668,9 @@ Public Class clsRMS_Records
 														 typConnection.dbcConnector.GetErrorException, _
 														 vbCritical)
 					Return False
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					Return True
-				Case TrueFalseErrorType.Empty
+				Case TrueFalseErrorType.True
 					Return False
 			End Select
 		Catch ex As Exception
@@ -713,7 +713,7 @@ Public Class clsRMS_Records
 			With typConnection.dbcConnector
 				dtsData = .GetDataSet(sSQL)
 				Select Case .DatasetIsEmpty(dtsData)
-					Case TrueFalseErrorType.NotEmpty
+					Case TrueFalseErrorType.False
 						typRecord = Populate_RMS_Records(dtsData, _
 														 typConnection, , bGetImage)
 
@@ -751,9 +751,9 @@ Public Class clsRMS_Records
 														 typConnection.dbcConnector.GetErrorException, _
 														 vbCritical)
 					Return False
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					Return True
-				Case TrueFalseErrorType.Empty
+				Case TrueFalseErrorType.True
 					Return False
 			End Select
 		Catch ex As Exception
@@ -779,9 +779,9 @@ Public Class clsRMS_Records
 				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 
-				Case TrueFalseErrorType.Empty
+				Case TrueFalseErrorType.True
 					'Return empty typClass
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					With dtsDataset.Tables(0).Rows(0)
 						If Not IsDBNull(.Item("RecordImage")) Then
 							GetImage = clsImages.BytesToImage(.Item("RecordImage"), typConnection)
@@ -858,9 +858,9 @@ Public Class clsRMS_Records
 				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 
-				Case TrueFalseErrorType.Empty
+				Case TrueFalseErrorType.True
 					'Return empty typClass
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					GetLevel = CInt(dtsDataset.Tables(0).Rows(0).Item("RecordLevel"))
 				Case Else
 					'Return New empty typClass
@@ -886,9 +886,9 @@ Public Class clsRMS_Records
 			Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.Empty
+				Case TrueFalseErrorType.True
 					ParentIsChild = False
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					ParentIsChild = True
 				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
@@ -911,7 +911,7 @@ Public Class clsRMS_Records
 			Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					CountDescendants = CInt(dtsDataset.Tables(0).Rows(0).Item("Descendants"))
 				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
@@ -972,7 +972,7 @@ Public Class clsRMS_Records
 			Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					CountDescendantsForPutAway = CInt(dtsDataset.Tables(0).Rows(0).Item("Descendants"))
 				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
@@ -1035,7 +1035,7 @@ Public Class clsRMS_Records
 			Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					HasParent = dtsDataset.Tables(0).Rows(0).Item("ParentID") > 0
 				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
@@ -1072,7 +1072,7 @@ Public Class clsRMS_Records
 			Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.NotEmpty
+				Case TrueFalseErrorType.False
 					CheckDescendantRecordLocks = True
 					sUser = CStr(dtsDataset.Tables(0).Rows(0).Item("Name"))
 				Case TrueFalseErrorType.Error

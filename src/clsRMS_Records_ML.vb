@@ -140,16 +140,16 @@ Public Class clsRMS_Records_ML
         Try
             Dim l_sSql As String = ""
             l_sSql = GetSQL_TMS_Driver_ML(typConnection, " WHERE [DriverID] = " & lTMS_DriverID & " AND [LanguageID] = " & iLanguageID)
-            Dim l_eRet As DBConnectorResult = typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(l_sSql))
+            Dim l_eRet As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(l_sSql))
             ' DatasetIsEmpty answers "is it empty", so eFalse means the row exists and eTrue
             ' means none was found. An error is reported and treated as not existing.
             Select Case l_eRet
-                Case DBConnectorResult.eError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnectorResult.eFalse
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnectorResult.eTrue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception

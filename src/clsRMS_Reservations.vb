@@ -42,7 +42,7 @@ Public Class clsRMS_Reservations
 						typRMS_Reservations.ReceiverTelephoneNo = .Item("ReceiverTelephoneNo").ToString
 					End With
 
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 		Catch ex As Exception
@@ -419,7 +419,7 @@ Public Class clsRMS_Reservations
 					'
 				Case DBConnector.TrueFalseErrorType.False
 					lRetVal = dtsList.Tables(0).Rows(0).Item("ID")
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 		Catch ex As Exception
@@ -447,7 +447,7 @@ Public Class clsRMS_Reservations
 					'
 				Case DBConnector.TrueFalseErrorType.False
 					bRetVal = True
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 
@@ -478,7 +478,7 @@ Public Class clsRMS_Reservations
 					' The alias ResCount is set in GetSQL_CountRMS_Reservations, and the two names
 					' must match.
 					iRetVal = dtsList.Tables(0).Rows(0).Item("ResCount")
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 
@@ -510,7 +510,7 @@ Public Class clsRMS_Reservations
 					'
 				Case DBConnector.TrueFalseErrorType.False
 					bRetVal = True
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 
@@ -541,7 +541,7 @@ Public Class clsRMS_Reservations
 					' The alias Descendants is set in GetSQL_CountDescendantsReservations, and the
 					' two names must match.
 					iRetVal = dtsList.Tables(0).Rows(0).Item("Descendants")
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 		Catch ex As Exception
@@ -814,7 +814,7 @@ Public Class clsRMS_Reservations
 					'
 				Case DBConnector.TrueFalseErrorType.False
 					bRetVal = True
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 
@@ -857,7 +857,7 @@ Public Class clsRMS_Reservations
 					'
 				Case DBConnector.TrueFalseErrorType.False
 					bRetVal = True
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 
@@ -911,7 +911,7 @@ Public Class clsRMS_Reservations
 					'
 				Case DBConnector.TrueFalseErrorType.False
 					bRetVal = True
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 			End Select
 

@@ -29,9 +29,9 @@ Public Class clsRMS_StorageUnit
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     'NO RECORDS were retrieved
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     'return the requested row
                     With dtsDataset.Tables(0).Rows(lRow)
                         typRMS_StorageUnit.ID = CLng(.Item("ID"))
@@ -60,7 +60,7 @@ Public Class clsRMS_StorageUnit
                         typRMS_StorageUnit.ConnectionMessage = CType(CInt(.Item("ConnectionMessage")), DBConnector.YesNoType)
                         typRMS_StorageUnit.SecureUnit = CType(CInt(.Item("SecureUnit")), DBConnector.YesNoType)
                     End With
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -424,13 +424,13 @@ Public Class clsRMS_StorageUnit
             strSQL = GetSQL_RMS_StorageUnit(typConnection, " WHERE Code = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND ID <> " & lExistID)
             dtsDataset = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
                 ' A query error is reported and then falls through to False, the same result as no
                 ' match.
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

@@ -1,7 +1,7 @@
 '-----------------------------------------------------------------------------------------------------------
 
 Imports CentralHandlerLibrary.Handler
-Imports DBConnector.DBConnector
+Imports DBConnector
 
 ''' <summary>
 ''' This class enables the user to carry out functions on table RMS_StorageUnitLines
@@ -36,10 +36,10 @@ Public Class clsRMS_StorageUnitLines
                Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                    ' An empty dataset gives back a new object with unset fields, not Nothing.
                    ' Callers have to recognise "not found" from those fields.
-                   Case TrueFalseErrorType.Yes
+                   Case TrueFalseErrorType.True
 
                        'Continue
-                   Case TrueFalseErrorType.No
+                   Case TrueFalseErrorType.False
 
                        ' Only row lRow is read, and any other rows are ignored. The default of 0
                        ' takes the first row when a condition matches several lines.
@@ -774,7 +774,7 @@ Public Class clsRMS_StorageUnitLines
 	 ByRef sDescription As String, _
 	 ByVal sSearch1 As String, ByVal sSearch2 As String, _
 	 ByVal eSearch As AdvancedTextBox.eSearchField, _
-	 ByVal chlHandler As CentralHandlerLibrary.Handler) _
+	 ByVal chlHandler As CentralHandlerLibrary.Handler) As Boolean _
 	 Implements AdvancedTextBox.iGetDetails.GetDetails
 
 		Try
@@ -832,10 +832,10 @@ Public Class clsRMS_StorageUnitLines
 					chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
 					Return False
 
-				Case TrueFalseErrorType.Yes
+				Case TrueFalseErrorType.True
 					Return False
 
-				Case TrueFalseErrorType.No
+				Case TrueFalseErrorType.False
 
                        ' More than one row means the code is ambiguous. False is returned and the
                        ' ByRef values are left unchanged.
@@ -918,7 +918,7 @@ Public Class clsRMS_StorageUnitLines
 
                ' When RMS_TURNOFF_SPACETEK equals the Yes code, the unit, carriage and command
                ' are only shown in a message. Nothing is sent to the controller.
-               If Val(_typRecordsDefaults.GetValue("RMS_TURNOFF_SPACETEK", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.lngCode) Then
+               If Val(_typRecordsDefaults.GetValue("RMS_TURNOFF_SPACETEK", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                    typConnection.chlHandler.MLMsg_Handler("clsRMS_StorageUnitLines_4", MsgBoxStyle.Information, typRMS_StorageUnit.Code, typRMS_StorageUnit.Description, iCarriageNo, sCommand)
                    Exit Sub
                End If

@@ -39,7 +39,7 @@ Public Class clsRePrintAuditLog
                         typRePrintAuditLog.PrintCount = .Item("PrintCount")
                     End With
 
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             End Select

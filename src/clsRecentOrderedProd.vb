@@ -25,7 +25,7 @@ Public Class clsRecentOrderedProd
 
             Dim tecError As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case tecError
-                Case DBConnector.TrueFalseErrorType.Was_False
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' Only the row at index lRow is read. lRow is converted to Integer, so values
                     ' above Integer.MaxValue overflow. An index past the last row throws, and that
@@ -273,7 +273,7 @@ Public Class clsRecentOrderedProd
 
             ' Only Error_Encountered stops early here. An empty result falls through to a loop
             ' over zero rows.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error_Encountered Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler _
                     (System.Reflection.MethodBase.GetCurrentMethod().Name,
                     typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)

@@ -20,7 +20,7 @@ Public Class clsReconciliationExtra
             ' connector's stored exception is reported instead of a caught one.
             Dim eDatasetState As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case eDatasetState
-                Case TrueFalseErrorType.NotSet
+                Case TrueFalseErrorType.Error
                     'Error Encountered
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                         typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)

@@ -21,8 +21,8 @@ Public Class clsReconciliationExtraTemplate
         Dim eDatasetEmpty As DBConnector.TrueFalseErrorType
         Try
             eDatasetEmpty = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If Not eDatasetEmpty = DBConnector.TrueFalseErrorType.ErrorOccured Then
-                If eDatasetEmpty = DBConnector.TrueFalseErrorType.FalseType Then
+            If Not eDatasetEmpty = DBConnector.TrueFalseErrorType.Error Then
+                If eDatasetEmpty = DBConnector.TrueFalseErrorType.False Then
                     ' CInt throws for lRow above Int32.MaxValue, and that exception is caught
                     ' below.
                     drRow = dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -301,16 +301,16 @@ Public Class clsReconciliationExtraTemplate
             sSQL = GetSQL_FMS_ReconciliationExtraTemplate(typConnection, sWhere)
             Dim dtsTemp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     ' Failed to check from database and an error has occurred.
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A failed check reports as "exists", so a database error can never let a
                     ' duplicate code through.
                     Return True
-                Case DBConnector.TrueFalseErrorType.FalseType
+                Case DBConnector.TrueFalseErrorType.False
                     ' Record found.  Item exists.
                     Return True
-                Case DBConnector.TrueFalseErrorType.TrueType
+                Case DBConnector.TrueFalseErrorType.True
                     ' No record.  Not exist.
                     Return False
             End Select
@@ -328,7 +328,7 @@ Public Class clsReconciliationExtraTemplate
     Public Function GetDetails(ByRef lID As Long, ByRef sCode As String, ByRef sDescription As String, ByVal sSearch1 As String, ByVal sSearch2 As String, ByVal eSearch As AdvancedTextBox.eSearchField, ByVal chlHandler As CentralHandlerLibrary.Handler) As Boolean Implements iGetDetails.GetDetails
         Try
             Dim sSQL As String = ""
-            If eSearch <> eSearchField.eSearchField_ID Then
+            If eSearch <> eSearchField.ID Then
                 ' For code or description searches the query is wrapped in TOP 2. One row is
                 ' enough to accept a match, and a second row is enough to know the match is
                 ' ambiguous.
@@ -340,7 +340,7 @@ Public Class clsReconciliationExtraTemplate
             sSQL &= "  , TemplateDescription "
             sSQL &= " FROM "
             sSQL &= "   [FMS_ReconciliationExtraTemplate] "
-            If eSearch = eSearchField.eSearchField_ID Then
+            If eSearch = eSearchField.ID Then
                 ' An ID search skips the TOP 2 wrapper and filters on lID directly. sCode and
                 ' sDescription are ignored.
                 sSQL &= " WHERE [ID] = " & lID
@@ -348,9 +348,9 @@ Public Class clsReconciliationExtraTemplate
                 sSQL &= " ) As [FMS_ReconciliationExtraTemplate] "
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case eSearchField.eSearchField_Custom1
+                    Case eSearchField.Code
                         sSQL &= " [TemplateCode] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.eSearchField_Custom2
+                    Case eSearchField.Description
                         sSQL &= " [TemplateDescription] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                     Case Else
                         'Do Nothing
@@ -358,12 +358,12 @@ Public Class clsReconciliationExtraTemplate
             End If
             Dim dtsData As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.TrueType
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.FalseType
+                Case DBConnector.TrueFalseErrorType.False
                     ' Two rows mean the code or description matches more than one template.
                     ' Nothing is returned through the ByRef arguments in that case.
                     If dtsData.Tables(0).Rows.Count > 1 Then

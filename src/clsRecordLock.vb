@@ -368,7 +368,7 @@ Public Class clsRecordLock
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 Case -1
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
-                    Return DBConnector.TrueFalseErrorType.Errored
+                    Return DBConnector.TrueFalseErrorType.Error
                 Case 0
                     ' Only the first matching row is examined. Any further matching locks are
                     ' ignored here.
@@ -400,7 +400,7 @@ Public Class clsRecordLock
                             ' bCheckUserID is False because this lock belongs to another user.
                             UnLockRecord(typExistingData, typConnection, False)
                             ClosePop = bClose And bFromListing
-                            Return DBConnector.TrueFalseErrorType.OK
+                            Return DBConnector.TrueFalseErrorType.False
                         End If
 
                         'ask user for unlock
@@ -408,36 +408,36 @@ Public Class clsRecordLock
                             'messages are suppressed, just unlock it
                             UnLockRecord(typExistingData, typConnection, False)
                             ClosePop = bClose And bFromListing
-                            Return DBConnector.TrueFalseErrorType.OK
+                            Return DBConnector.TrueFalseErrorType.False
                         End If
 
                         If typConnection.chlHandler.MLMsg_Handler("RecordLock_2", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, sExistUser, iTotalMinutes, typExistingData.ReferenceCode) = MsgBoxResult.Yes Then
                             UnLockRecord(typExistingData, typConnection, False)
                             ClosePop = bClose And bFromListing
-                            Return DBConnector.TrueFalseErrorType.OK
+                            Return DBConnector.TrueFalseErrorType.False
                         End If
                     ElseIf lHowLongAutoRelease <> 0 Then
                         If lHowLongAutoRelease <= Int(Now.Subtract(typExistingData.WhenSet).TotalMinutes) Then
                             UnLockRecord(typExistingData, typConnection, False)
-                            Return DBConnector.TrueFalseErrorType.OK
+                            Return DBConnector.TrueFalseErrorType.False
                         End If
                     End If
 
                     ' Reached when the lock is connected, or when it is disconnected and the user
                     ' declined the release.
                     ClosePop = bOpen And bFromListing
-                    Return DBConnector.TrueFalseErrorType.Boolean_True
+                    Return DBConnector.TrueFalseErrorType.True
                 ' No matching lock, so the record can be modified.
                 Case 1
                     ClosePop = bClose And bFromListing
-                    Return DBConnector.TrueFalseErrorType.OK
+                    Return DBConnector.TrueFalseErrorType.False
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex)
         End Try
         ' Reached after an exception, or when DatasetIsEmpty returns a value other than -1, 0 or
         ' 1.
-        Return DBConnector.TrueFalseErrorType.Errored
+        Return DBConnector.TrueFalseErrorType.Error
     End Function
 
     Public Shared Function UnLockRecord(ByVal typRecordLock As cls_RecordLock, ByVal typConnection As clsConnectionVars, Optional ByVal bCheckUserID As Boolean = True) As Boolean
@@ -585,7 +585,7 @@ Public Class clsRecordLock
     Public Shared Function GetRecordLockDescription(ByVal eType As eRecordLockType, ByVal typConnection As clsConnectionVars) As String
         GetRecordLockDescription = ""
         Try
-            GetRecordLockDescription = typConnection.prmParameters.GetParamClass("RECORD_LOCK_TYPE", ManageParameters.SearchParam_SortByTypes.paramID, CStr(Val(eType))).Description
+            GetRecordLockDescription = typConnection.prmParameters.GetParamClass("RECORD_LOCK_TYPE", ManageParameters.SearchParam_SortByTypes.NumField1, CStr(Val(eType))).Description
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex)
         End Try
@@ -623,7 +623,7 @@ Public Class clsRecordLock
     Public Shared Function GetRecordLockTypeID(ByVal eType As eRecordLockType, ByVal typConnection As clsConnectionVars) As Long
         GetRecordLockTypeID = 0
         Try
-            GetRecordLockTypeID = CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.IntCode, CStr(eType), ManageParameters.SearchParam_SortByTypes.intCode))
+            GetRecordLockTypeID = CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(eType), ManageParameters.SearchParam_SortByTypes.ID))
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex)
         End Try

@@ -37,7 +37,7 @@ Public Class clsReleaseNote
 					End With
 				Case DBConnector.TrueFalseErrorType.False
 					' Manage no rows returned
-				Case DBConnector.TrueFalseErrorType.Error_
+				Case DBConnector.TrueFalseErrorType.Error
 					' Manage Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End Select

@@ -26,7 +26,7 @@ Public Class clsRoutingDetail
             chlErrorHandler = typConnection.chlHandler
 
             Select Case dclsDataLayer.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Errored
+                Case TrueFalseErrorType.Error
                     chlErrorHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, dclsDataLayer.GetErrorException)
                 Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -308,7 +308,7 @@ Public Class clsRoutingDetail
                 sSQL = sSQL & " AND ID <> " & typMFG_RoutingDetail.ID
                 Dim dtsDefault = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDefault)
-                    Case TrueFalseErrorType.Errored
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
                     ' No other routing matched, so this one takes the default flag itself.
@@ -393,7 +393,7 @@ Public Class clsRoutingDetail
             sSQL = "SELECT TOP 1 ID FROM MFG_RoutingDetail WHERE BOMID = " & typMFG_RoutingDetail.BOMID
             Dim dtsDefault = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDefault)
-                Case TrueFalseErrorType.Errored
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.True
@@ -735,7 +735,7 @@ Public Class clsRoutingDetail
             With dclsDataLayer
                 dtsRoutingDetails = .GetDataSet(sSQL)
                 Select Case .DatasetIsEmpty(dtsRoutingDetails)
-                    Case TrueFalseErrorType.Errored
+                    Case TrueFalseErrorType.Error
                         chlErrorHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException)
                     Case TrueFalseErrorType.False
                         ' Val turns the ID text into a number. No match or a failed query
@@ -826,7 +826,7 @@ Public Class clsRoutingDetail
                         sSQL = "SELECT TOP 1 ID FROM MFG_Job WHERE RoutingID = " & typMFG_RoutingDetail.ID
                         dtsRoutingDetails = dclsDataLayer.GetDataSet(sSQL)
                         Select Case dclsDataLayer.DatasetIsEmpty(dtsRoutingDetails)
-                            Case TrueFalseErrorType.Errored
+                            Case TrueFalseErrorType.Error
                                 chlErrorHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, dclsDataLayer.GetErrorException, MsgBoxStyle.Critical)
                             Case TrueFalseErrorType.False
                                 ._UsedInJob = True
@@ -876,7 +876,7 @@ Public Class clsRoutingDetail
 
             dtsDefaultDetail = dclsDataLayer.GetDataSet(sSQL)
             Select Case dclsDataLayer.DatasetIsEmpty(dtsDefaultDetail)
-                Case TrueFalseErrorType.Errored
+                Case TrueFalseErrorType.Error
                     chlErrorHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, dclsDataLayer.GetErrorException)
                 Case TrueFalseErrorType.False
                     lRoutingID = dtsDefaultDetail.Tables(0).Rows(0).Item("ID")
@@ -908,7 +908,7 @@ Public Class clsRoutingDetail
             sSQL = " SELECT Active FROM MFG_RoutingDetail WHERE ID = " & lRoutingID
             Dim dtsRoutings = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsRoutings)
-                Case TrueFalseErrorType.Errored
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                     Return False
                 Case TrueFalseErrorType.True
@@ -956,7 +956,7 @@ Public Class clsRoutingDetail
                     sSQL = sSQL & " AND ID <> " & lRoutingID
                     Dim dtsDefault = typConnection.dbcConnector.GetDataSet(sSQL)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDefault)
-                        Case TrueFalseErrorType.Errored
+                        Case TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             Return False
                         Case TrueFalseErrorType.False
@@ -998,7 +998,7 @@ Public Class clsRoutingDetail
                 sSQL = sSQL & " AND MFG_RoutingDetail.Active = " & YesNoType.Yes
                 Dim dtsDefault = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDefault)
-                    Case TrueFalseErrorType.Errored
+                    Case TrueFalseErrorType.Error
                         ' A failed lookup returns False without reporting an error.
                         Return False
                     Case TrueFalseErrorType.True
@@ -1048,7 +1048,7 @@ Public Class clsRoutingDetail
             sSQL = GetSQL_LargestIssue(typRouting, typConnection)
             Dim dtsRoutingDetail = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsRoutingDetail)
-                Case TrueFalseErrorType.Errored
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return 0
                 Case TrueFalseErrorType.True
@@ -1093,7 +1093,7 @@ Public Class clsRoutingDetail
             Dim sSQL As String = ""
 
             ' A code search with no code returns False without querying the database.
-            If eSearch = AdvancedTextBox.eSearchField.BasedOnCode And sCode = "" Then
+            If eSearch = AdvancedTextBox.eSearchField.Code And sCode = "" Then
                 Return False
             End If
 
@@ -1107,24 +1107,24 @@ Public Class clsRoutingDetail
             sSQL = sSQL & "   LEFT JOIN [MFG_BOM] ON [MFG_BOM].[ID] = [MFG_RoutingDetail].[BOMID] "
 
             'Is the search based on the (non-editable) ID field.
-            If eSearch = AdvancedTextBox.eSearchField.BasedOnHiddenCode Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE MFG_RoutingDetail.[ID] = " & lID
             Else
                 sSQL = sSQL & " WHERE "
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.BasedOnCode
+                    Case AdvancedTextBox.eSearchField.Code
                         ' The code is matched against MFG_BOM.Name, so a BOM with more than
                         ' one routing yields several rows and is rejected below.
                         sSQL = sSQL & " [Name] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
-                    Case AdvancedTextBox.eSearchField.LeftPortion
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL = sSQL & " [ID] = 0 "
 
-                    Case AdvancedTextBox.eSearchField.BasedOnDescription
+                    Case AdvancedTextBox.eSearchField.Description
 
-                    Case AdvancedTextBox.eSearchField.LeftPortionDesc
+                    Case AdvancedTextBox.eSearchField.Description
 
-                    Case AdvancedTextBox.eSearchField.AllRecords
+                    Case AdvancedTextBox.eSearchField.ID
                         'Do nothing specific.
 
                     Case Else
@@ -1136,7 +1136,7 @@ Public Class clsRoutingDetail
             Dim dtsMFGRouting = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsMFGRouting)
 
-                Case TrueFalseErrorType.Errored
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 

@@ -358,9 +358,9 @@ Public Class clsSMSLog
             'Verify dataset
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
                 ' An error result is reported here, and the empty object is still returned.
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
                     'Fill class
                     typReturn = Populate_SMSLog(dsData.Tables(0).Rows(0), typConnection)
             End Select

@@ -18,7 +18,7 @@ Public Class clsSMSLogLine
             ' Undefined means the emptiness check itself failed. The True case, with no rows,
             ' falls through without logging anything.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Undefined
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     ' An iRow past the last row throws, and the catch below logs it.
@@ -277,7 +277,7 @@ Public Class clsSMSLogLine
             dtsPop = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsPop)
-                Case TrueFalseErrorType.Undefined
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A failed lookup is logged and then reports False, the same as no match.
                     IsExist_SMSLogLine = False

@@ -27,7 +27,7 @@ Implements iGetDetails
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
 
                 Case TrueFalseErrorType.True
@@ -367,7 +367,7 @@ Implements iGetDetails
             sSQL = "SELECT TOP 1 ID FROM SMSTemplate WHERE SMSTemplate.TemplateName = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND SMSTemplate.ID <> " & lExceptID
             Dim dtsSMSTemplate As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSMSTemplate)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return True
                 Case TrueFalseErrorType.False
@@ -390,7 +390,7 @@ Implements iGetDetails
             sSQL = "SELECT TOP 1 ID FROM SMSTemplate WHERE SMSTemplate.TemplateForID = " & lTemplateForTypeID & " AND SMSTemplate.Active = " & 1
             Dim dtsSMSTemplate As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSMSTemplate)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return True
                 Case TrueFalseErrorType.False
@@ -422,7 +422,7 @@ Implements iGetDetails
 
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dtsSMSTemplate)
-                    Case TrueFalseErrorType.ErrorOccured
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException, vbCritical)
                         Return True
                     Case TrueFalseErrorType.False
@@ -448,7 +448,7 @@ Implements iGetDetails
             Dim dtsSMSTemplate As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSMSTemplate)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     ' Errors return False here.
                     Return False
@@ -480,7 +480,7 @@ Implements iGetDetails
             sSQL = GetSQL_SMSTemplate(typConnection, " WHERE [TemplateForID] = " & lTemplateForID & " AND Active = " & 1)
             dtsSMSTemplate = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSMSTemplate)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return False
                 Case TrueFalseErrorType.False

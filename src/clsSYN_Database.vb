@@ -19,7 +19,7 @@ Public Class clsSYN_Database
         ' fields set before it stay filled and ID may already be set.
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 ' On an empty dataset the fresh object is returned unchanged, with ID 0.
                 ' Callers such as IsExist_SYN_Database rely on that ID to mean "not found".
@@ -386,7 +386,7 @@ Public Class clsSYN_Database
             Dim dtsDataset As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQLquery)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.True

@@ -21,10 +21,10 @@ Public Class clsSYN_Records
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TF_Error
+                Case TrueFalseErrorType.Error
                     ' Handle error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                Case TF_NoRows
+                Case TrueFalseErrorType.True
                     ' do nothing
                 Case Else
                     ' Populate

@@ -24,10 +24,10 @@ Public Class clsSYN_Schedule
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TF_Error
+                Case TrueFalseErrorType.Error
                     ' Handle error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                Case TF_NoRows
+                Case TrueFalseErrorType.True
                     ' do nothing
                 Case Else
                     ' Populate
@@ -346,7 +346,7 @@ Public Class clsSYN_Schedule
 
             ' Text searches are wrapped in a TOP 2 subquery, because two rows are enough to tell a
             ' unique match from an ambiguous one without reading every match.
-            If eSearch <> eSearchField.Search_ID Then
+            If eSearch <> eSearchField.ID Then
                 sSQL += " SELECT TOP 2 * FROM ("
             End If
 
@@ -357,7 +357,7 @@ Public Class clsSYN_Schedule
             sSQL += " FROM [SYN_Schedule] "
 
             'Set Control's search parameters
-            If eSearch = eSearchField.Search_ID Then
+            If eSearch = eSearchField.ID Then
                 sSQL += " WHERE [SYN_Schedule].[ID] = " & lID
 
             Else
@@ -367,9 +367,9 @@ Public Class clsSYN_Schedule
                 sSQL += " ) As [SYN_Schedule] "
                 sSQL += " WHERE "
                 Select Case eSearch
-                    Case eSearchField.Search_Code
+                    Case eSearchField.Code
                         sSQL += " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.Search_Description
+                    Case eSearchField.Description
                         sSQL += " Name = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
             End If
@@ -377,13 +377,13 @@ Public Class clsSYN_Schedule
             'Create data set
             Dim dstResults As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstResults)
-                Case TF_Error
+                Case TrueFalseErrorType.Error
                     ' Handle error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, vbCritical)
 
                     Return False
 
-                Case TF_NoRows
+                Case TrueFalseErrorType.True
                     Return False
                 Case Else
                     'More than 1 row found

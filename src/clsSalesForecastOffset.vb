@@ -13,13 +13,13 @@ Public Class clsSalesForecastOffset
     Try
       ' A connector error is reported here, and the empty list is still returned.
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case DBConnector.TrueFalseErrorType.DatasetIsEmpty
+        Case DBConnector.TrueFalseErrorType.True
           ' No changes, do nothing
-        Case DBConnector.TrueFalseErrorType.ErrorOccurred
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                typConnection.dbcConnector.GetErrorException,
                                                MsgBoxStyle.Critical)
-        Case DBConnector.TrueFalseErrorType.ChangesMade
+        Case DBConnector.TrueFalseErrorType.False
           ' Process the data set
           For Each objRow As DataRow In dtsDataset.Tables(0).Rows
             Dim typSalesForecastOffset As New cls_SalesForecastOffset

@@ -25,12 +25,12 @@ Partial Public Class clsSalesOrder
             Dim strSql As String = "SELECT OperationalStatusID, FinancialStatusID, WarehouseID FROM SalesOrder WHERE ID = " & lSalesOrderID
             Dim dtsSalesOrder As DataSet = typConnection.dbcConnector.GetDataSet(strSql)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSalesOrder)
-                Case TrueFalseErrorType.Error_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     Dim dtrSalesOrder As DataRow = dtsSalesOrder.Tables(0).Rows(0)
                     ' Guards against another user having progressed or moved the order since it
                     ' was loaded.
@@ -157,7 +157,7 @@ Partial Public Class clsSalesOrder
     Public Shared Sub UnlockSalesOrder(lSalesOrderID As Long, typConnection As clsConnectionVars)
         Try
             ' Looked up once, then reused for every later unlock.
-            If _lLockTypeID = 0 Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.ByCode_, ManageParameters.ArTypeID.SALESORDER)
+            If _lLockTypeID = 0 Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, ManageParameters.ArTypeID.SALESORDER)
             clsRecordLock.UnLockRecord(_lLockTypeID, lSalesOrderID, typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -260,14 +260,14 @@ Partial Public Class clsSalesOrder
             Dim sbdOrders As New System.Text.StringBuilder()
             Dim strCurrentUser As String = ""
             Dim lSalesOrderLockTypeID As Long
-            lSalesOrderLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.ByCode_, ManageParameters.ArTypeID.SALESORDER)
+            lSalesOrderLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, ManageParameters.ArTypeID.SALESORDER)
             For Each lSalesOrderID As Long In dicSalesOrders.Keys
                 If clsRecordLock.CheckLock(lSalesOrderLockTypeID, lSalesOrderID, False, typConnection, strCurrentUser) Then
                     sbdOrders.AppendLine(typConnection.chlHandler.GetMLMessage("stdLockedBy", {dicSalesOrders(lSalesOrderID), strCurrentUser}))
                 End If
             Next
             If sbdOrders.Length > 0 Then
-                typConnection.chlHandler.MLMsg_Handler("clsSalesOrder_14", , {sbdOrders.ToString})
+                typConnection.chlHandler.MLMsg_Handler("clsSalesOrder_14", vbOKOnly, {sbdOrders.ToString})
                 Return False
             End If
             Return True
@@ -293,9 +293,9 @@ Partial Public Class clsSalesOrder
 
             dtsOrders = typConnection.dbcConnector.GetDataSet(strSql)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsOrders)
-                Case TrueFalseErrorType.Error_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     Dim dtrOrder As DataRow
                     Dim intICount As Integer = 0
                     Dim intIMaxRows As Integer
@@ -314,7 +314,7 @@ Partial Public Class clsSalesOrder
                     Next
                     typConnection.chlHandler.MLMsg_Handler("clsSalesOrder_22", MsgBoxStyle.Exclamation, {strInvalidOrders})
                     Return False
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     Return True
             End Select
         Catch Except As Exception
@@ -338,7 +338,7 @@ Partial Public Class clsSalesOrder
             Dim bUpdateOK As Boolean = True
             Dim strCurrentUser As String = ""
             ' Val on the text converts the parameter ID to the Long field.
-            If _lLockTypeID = 0 Then _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.ByCode_, ManageParameters.ArTypeID.SALESORDER).ToString)
+            If _lLockTypeID = 0 Then _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, ManageParameters.ArTypeID.SALESORDER).ToString)
             ' Cleared so the cache reflects only this run.
             dicSalesOrderCache.Clear()
 
@@ -356,7 +356,7 @@ Partial Public Class clsSalesOrder
                             ' Relies on the lines already loaded by GetSalesOrderDetail.
                             SetCreateBackOrderFlag(typSalesOrder, typConnection)
 
-                            bUpdateOK = UpdateSalesOrder(typSalesOrder, True, , , bAllowNegative, typConnection)
+                            bUpdateOK = UpdateSalesOrder(typSalesOrder, True, False, False, bAllowNegative, typConnection)
                             If bUpdateOK = False Then Exit For
 
                             ' Re-read after the update so the cached copy carries the stored

@@ -24,7 +24,7 @@ Partial Public Class clsSalesOrder
             strSQL &= ")" 'Check if there are other sales orders, if not then update the reOrder status
             RecordSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(RecordSet)
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     strSQL = "UPDATE StockReOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_REPLENISH_STATUS", 3, ManageParameters.ReturnTypes.ID) & " WHERE ID = " & typSalesOrder.StockReOrderID
                     Return typConnection.dbcConnector.ExecTransaction(strSQL)
                 Case TrueFalseErrorType.Error
@@ -203,7 +203,7 @@ Partial Public Class clsSalesOrder
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(rsData)
                         Case TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                        Case TrueFalseErrorType.Empty
+                        Case TrueFalseErrorType.True
                         Case TrueFalseErrorType.False
                             strInvoiceNo = rsData.Tables(0).Rows(0)("InvoiceNo").ToString
                     End Select
@@ -396,7 +396,7 @@ Partial Public Class clsSalesOrder
                         typSalesOrder.DepositDetails.UnAllocatedCash = 0
 
                     ' No invoice row for InvoiceID means there is nothing to pay against.
-                    Case TrueFalseErrorType.Empty
+                    Case TrueFalseErrorType.True
                         Return False
                 End Select
 
@@ -409,7 +409,7 @@ Partial Public Class clsSalesOrder
                         Return False
                     End If
                 End If
-                tblHeader.GetDetails(typSalesOrder.ProFormaInvoiceID, strInvoiceNo, , , , , typConnection.chlHandler)
+                tblHeader.GetDetails(typSalesOrder.ProFormaInvoiceID, strInvoiceNo, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                 typSalesOrder.DepositDetails.ProFormaInvoiceID = typSalesOrder.ProFormaInvoiceID
                 typSalesOrder.DepositDetails.PaymentReference = strInvoiceNo
             End If
@@ -483,7 +483,7 @@ Partial Public Class clsSalesOrder
             typSalesOrder.OperationalStatusID = clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Entered, typConnection)
 
             If fOK Then
-                fOK = ReApplyCommittments(typSalesOrder, , typConnection)
+                fOK = ReApplyCommittments(typSalesOrder, False, typConnection)
             End If
 
             If fOK Then

@@ -149,7 +149,7 @@ Partial Public Class clsSalesOrder
                         ' Tax rates are kept per TaxID in the shared table after the first lookup.
                         ' Nothing here removes an entry.
                         If _hstTaxRates(.TaxID) Is Nothing Then
-                            decTaxRate = typConnection.prmParameters.GetParamID("TAX", SearchParam_Types.ID, .TaxID, SearchParam_SortByTypes.SortByCode)
+                            decTaxRate = typConnection.prmParameters.GetParamID("TAX", SearchParam_Types.ID, .TaxID, SearchParam_SortByTypes.Code)
                             _hstTaxRates(.TaxID) = decTaxRate
                         Else
                             decTaxRate = _hstTaxRates(.TaxID)
@@ -226,7 +226,7 @@ Partial Public Class clsSalesOrder
             End If
 
             If _hstTaxRates(typLine.TaxID) Is Nothing Then
-                decTaxRate = typConnection.prmParameters.GetParamID("TAX", SearchParam_Types.ID, typLine.TaxID, SearchParam_SortByTypes.SortByCode)
+                decTaxRate = typConnection.prmParameters.GetParamID("TAX", SearchParam_Types.ID, typLine.TaxID, SearchParam_SortByTypes.Code)
                 _hstTaxRates(typLine.TaxID) = decTaxRate
             Else
                 decTaxRate = _hstTaxRates(typLine.TaxID)
@@ -262,7 +262,7 @@ Partial Public Class clsSalesOrder
                 .WarehouseID = typSalesOrder.WarehouseID
             End With
 
-            Dim iStatusID As Integer = clsParamVar.GetEnum(typConnection, "SALES_ORDER_PHYSICAL_STATUS", typSalesOrder.OperationalStatusID, ReturnTypes.Enum_, False)
+            Dim iStatusID As Integer = clsParamVar.GetEnum(typConnection, "SALES_ORDER_PHYSICAL_STATUS", typSalesOrder.OperationalStatusID, ReturnTypes.NumField1, False)
             Dim bPricingShipped As Boolean
 
             ' Orders in a despatched status are priced on shipped quantities.
@@ -287,7 +287,7 @@ Partial Public Class clsSalesOrder
             ' shipped.
             If typSalesOrder.ID > 0 AndAlso Val(typSalesOrder.BackOrderNo) > 0 Then
                 typSalesOrder._OrigLinesDespatched = GetOrigQtysDespatched(typSalesOrder.OrderNo, 999999, typConnection)
-                If typConnection.dbcConnector.DatasetIsEmpty(typSalesOrder._OrigLinesDespatched) = TrueFalseErrorType.No Then
+                If typConnection.dbcConnector.DatasetIsEmpty(typSalesOrder._OrigLinesDespatched) = TrueFalseErrorType.False Then
                     For Each rowLine As DataRow In typSalesOrder._OrigLinesDespatched.Tables(0).Rows
                         If Val(rowLine("ProductID").ToString) > 0 Then
                             ' Rows from earlier orders are sent with IsPrevOrder set and are

@@ -60,7 +60,7 @@ Partial Public Class clsSalesOrder
 
             'Setup Yes/No Variables
             bUseDespWarehouseArea = (Val(typDefault_SO.GetValue("DESP_WAREHOUSE_AREA", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = _
-                                     clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.DefaultValue))
+                                     clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID))
 
             'Check Consignment Warehouse / Sender
             Dim typSenderWarehouse As cls_WMS_Warehouse = clsWarehouse.GetWarehouse(typConnection, typSalesOrder.SalesOrderLines(0).WarehouseID, True, False)
@@ -146,7 +146,7 @@ Partial Public Class clsSalesOrder
                 clsConsignment.PopulateReceiverArea(typConsignment, typConnection)
 
                 .FinancialStatusID = Val(clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Entered, _
-                                                                ManageParameters.ReturnTypes.DefaultValue, typConnection))
+                                                                ManageParameters.ReturnTypes.ID, typConnection))
 
                 .Instructions = typSalesOrder.Instructions
 
@@ -190,7 +190,7 @@ Partial Public Class clsSalesOrder
                 If .TransportModeID = 0 Or .FreightTypeID = 0 Then eConsignStatus = eConsignOperStatus.Entered Else eConsignStatus = eConsignOperStatus.Confirmed
 
                 .PhysicalStatusID = Val(clsConsignmentStatusVar.GetValue(eConsignStatus, _
-                                                                ManageParameters.ReturnTypes.DefaultValue, typConnection))
+                                                                ManageParameters.ReturnTypes.ID, typConnection))
                 ._PhysicalStatusValue = eConsignStatus
             End With
             ' The shared settings object is created on the first call with that call's connection
@@ -220,7 +220,7 @@ Partial Public Class clsSalesOrder
                     typConsignment.ConsignmentLines = {}
                     'Set the Status to Entered to prevent the Consignment from creating the lines automatically.
                     typConsignment.PhysicalStatusID = Val(clsConsignmentStatusVar.GetValue(eConsignOperStatus.Entered _
-                                                        , ManageParameters.ReturnTypes.DefaultValue, typConnection))
+                                                        , ManageParameters.ReturnTypes.ID, typConnection))
                 End If
 
 
@@ -538,7 +538,7 @@ Partial Public Class clsSalesOrder
             typConsignment.ConsignmentLines = clsConsignmentLine.GetConsignmentLines(typConsignment.ID, typConnection, clsConsignmentLine.EnumConsignmentLineTable.ConsignmentLine, False)
 
             'enums - Entered/Future = 1, Back Order = 2, Entered/Waiting = 3, Part Picked/Shippped = 4, Part Received = 5, Fully Delivered  = 6
-            Select Case CType(clsParamVar.GetEnum(typConnection, "SALES_ORDER_PHYSICAL_STATUS", typSalesOrder.OperationalStatusID, ManageParameters.ReturnTypes.EnumValue, False), typEnums.eSalesOrderOptStat)
+            Select Case CType(clsParamVar.GetEnum(typConnection, "SALES_ORDER_PHYSICAL_STATUS", typSalesOrder.OperationalStatusID, ManageParameters.ReturnTypes.NumField1, False), typEnums.eSalesOrderOptStat)
                 Case typEnums.eSalesOrderOptStat.Entered_Future, typEnums.eSalesOrderOptStat.Back_Order 'if the "physical" status is equal to 1 or 2
                     bShippedQty = False
                 Case typEnums.eSalesOrderOptStat.Entered_Waiting, typEnums.eSalesOrderOptStat.Part_Picked_Shipped, typEnums.eSalesOrderOptStat.Part_Received ' 3, 4, or 5

@@ -50,11 +50,11 @@ Partial Public Class clsSalesOrder
                 strSQL &= " OR TMS_ManifestDeliveryRun.DeliveryRunID = " & typSalesOrder.DeliveryRunID & ")"
                 ' Only manifests whose StatusID equals the MANIFEST_STATUS parameter code at index
                 ' 0 are eligible.
-                strSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, clsParamVar.EnumReturnTypes.ParamCode)
+                strSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.Code)
                 ' The window runs from DeliveryDate to DateEndofDay of that date, so only
                 ' manifests estimated to start on the order's delivery day qualify.
                 strSQL &= " AND EstStartDateTime >= " & typConnection.dbcConnector.Date2SQL(dteSchedDate)
-                strSQL &= " AND EstStartDateTime <= " & typConnection.dbcConnector.Date2SQL(DateEndofDay(dteSchedDate, typConnection))
+                strSQL &= " AND EstStartDateTime <= " & typConnection.dbcConnector.Date2SQL(clsCommonFunctions.DateEndofDay(dteSchedDate, typConnection))
                 ' The manifest must leave from the depot where the consignment is picked up.
                 strSQL &= " AND FromDepotID = " & typConsignment.PickupDepotID
 
@@ -69,12 +69,12 @@ Partial Public Class clsSalesOrder
                 dtsDM = typConnection.dbcConnector.GetDataSet(strSQL)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDM)
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
-                    Case DBConnector.TrueFalseErrorType.Okay
+                    Case DBConnector.TrueFalseErrorType.False
                         lManifestID = dtsDM.Tables(0).Rows(0)("ID")
-                    Case DBConnector.TrueFalseErrorType.Null
+                    Case DBConnector.TrueFalseErrorType.True
                         ' With auto-create off, finding no manifest is not an error, and the order
                         ' is left unlinked.
                         If bAutoCreateManifest Then
@@ -146,13 +146,13 @@ Partial Public Class clsSalesOrder
             dtsTmpl = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTmpl)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.Okay
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the first matching template is used.
                     lManifestTemplateID = dtsTmpl.Tables(0).Rows(0)("ID")
-                Case DBConnector.TrueFalseErrorType.Null
+                Case DBConnector.TrueFalseErrorType.True
                     ' No manifest template on file for this consignment so just exit.
                     Return True
             End Select
@@ -185,7 +185,7 @@ Partial Public Class clsSalesOrder
             ' Only the planning row whose LocationReferenceTypeID equals the TRACKING_LOCATION
             ' parameter code 3 is used.
             Dim lOrderOpenIDTyp As Int64 = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 3, _
-                                                             clsParamVar.EnumReturnTypes.ParamCode)
+                                                             ManageParameters.ReturnTypes.Code)
 
             ' Any exception here is reported and no Return runs, so the function yields 0. The
             ' caller then treats the consignment as having no planning record and links nothing.
@@ -264,7 +264,7 @@ Partial Public Class clsSalesOrder
             If _typDefault Is Nothing Then _typDefault = New clsDefaultValueVar(typConnection, "SALES_ORDER")
             ' The vehicle is loaded only when the SO_VEHICLE default equals the Yes value. Val
             ' turns non-numeric text into 0. When disabled, Fleet keeps whatever it held before.
-            If Not Val(_typDefault.GetValue("SO_VEHICLE")) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes) Then Exit Sub
+            If Not Val(_typDefault.GetValue("SO_VEHICLE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes) Then Exit Sub
 
             Dim lFleetID As Int64
             Dim strSQL As String

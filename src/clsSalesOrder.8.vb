@@ -303,7 +303,7 @@ Partial Public Class clsSalesOrder
             Dim dsDataset As DataSet
             ' True means another user holds the lock. strMsg carries the lock details into the
             ' message.
-            If CheckLock(RecordTypes.Sales_Order, typSalesOrder.ID, False, typConnection, strMsg) Then
+            If clsRecordLock.CheckLock(eRecordLockType.SalesOrder, typSalesOrder.ID, False, typConnection, strMsg) Then
                 typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", vbExclamation, strMsg)
                 Return False
             End If
@@ -421,7 +421,7 @@ Partial Public Class clsSalesOrder
 
                 If clsPurchaseOrder.WouldReversalMakeStockNegative(typRelatedPurchaseOrder.ID, strStockAvailable, typConnection) Then
 
-                    clsCommonFunctions.GetDetail(typRelatedPurchaseOrder.WarehouseID, strWarehouseCode, , eSearchField.Code, "WMS_Warehouse", "Code", "Description", False, , typConnection.chlHandler)
+                    clsCommonFunctions.GetDetail(typRelatedPurchaseOrder.WarehouseID, strWarehouseCode, "", eSearchField.Code, "WMS_Warehouse", "Code", "Description", False, "", typConnection.chlHandler)
 
                     ' With ALLOW_NEGATIVE the user may accept negative stock. Without it the
                     ' reversal is refused.

@@ -181,7 +181,7 @@ Partial Public Class clsSalesOrder
                                                                                   typConnection, False, False, False)
             Dim lNumRows As Integer
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsLines) = TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsLines) = TrueFalseErrorType.Error Then
                 Call typConnection.chlHandler.Err_Handler _
                     (MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException,
                      MsgBoxStyle.Critical)
@@ -193,7 +193,7 @@ Partial Public Class clsSalesOrder
             Dim dvwBatchLines As New DataView(dtsBatchLines.Tables(0))
             Dim dvwLines As New DataView(dtsLines.Tables(0))
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsBatchLines) = TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsBatchLines) = TrueFalseErrorType.Error Then
                 Call typConnection.chlHandler.Err_Handler _
                     (MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException,
                      MsgBoxStyle.Critical)
@@ -358,9 +358,9 @@ Partial Public Class clsSalesOrder
             ' result of 0 is looked up again on the next call.
             If _lLockTypeID = 0 Then
                 _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE",
-                                                        SearchParam_Types.Number,
+                                                        SearchParam_Types.NumField1,
                                                         91,
-                                                        SearchParam_SortByTypes.System_Code).ToString)
+                                                        SearchParam_SortByTypes.ID).ToString)
             End If
 
             'Check the Record Lock first
@@ -411,7 +411,7 @@ Partial Public Class clsSalesOrder
                             typConnection.chlHandler.MLMsg_Handler("clsSalesOrder_2", MsgBoxStyle.Exclamation, sOrderNo)
                         End If
                         Return False
-                    Case TrueFalseErrorType.Err
+                    Case TrueFalseErrorType.Error
                         Call typConnection.chlHandler.Err_Handler _
                                 (MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False

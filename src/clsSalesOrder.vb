@@ -75,7 +75,7 @@ Partial Public Class clsSalesOrder
         Try
 
             ' 14 : Happy sofar
-            Dim lSOStatusID As Long = CLng(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", 5, "7", ManageParameters.SearchParam_SortByTypes.Rem_Key))
+            Dim lSOStatusID As Long = CLng(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", 5, "7", ManageParameters.SearchParam_SortByTypes.ID))
 
             ' 29 : Set the physical status of the sales quote's corresponding sales order to 'CONFIRMED'
             Dim typQuoteSalesOrder As cls_SalesOrder = clsSalesOrder_Quote.GetSalesOrderFromSalesQuote(typSalesOrder, clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Confirmed, typConnection), typConnection)
@@ -101,7 +101,7 @@ Partial Public Class clsSalesOrder
                 ' first connection that reaches this line.
                 If _typDefault Is Nothing Then _typDefault = New clsDefaultValueVar(typConnection, "SALES_ORDER")
 
-                If Val(_typDefault.GetValue("DESPATCH_AFTER_ACCEPT_QUOTE")) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Description)) Then
+                If Val(_typDefault.GetValue("DESPATCH_AFTER_ACCEPT_QUOTE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Description)) Then
                     ' Answering Yes opens the new order and returns True. Answering No also leaves
                     ' the result True, because the quote was already accepted.
                     If typConnection.chlHandler.MLMsg_Handler("frmSalesOrder_52", MsgBoxStyle.Question + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
@@ -246,7 +246,7 @@ Partial Public Class clsSalesOrder
             ' If there is no row or an error occurs, the default Date value is returned.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
 
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.False
@@ -285,7 +285,7 @@ Partial Public Class clsSalesOrder
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(DSet)
 
-                Case TrueFalseErrorType.ErrorValue
+                Case TrueFalseErrorType.Error
                     'An error occured
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A query error reports and returns False, which callers cannot tell apart

@@ -141,7 +141,7 @@ Public Class clsSalesOrderAutoDespatch
 
             Dim bAllowNegatives As Boolean
             ' The stored default is read as a number, so text that is not numeric counts as 0.
-            If CLng(Val(_typClientPref_WMSDefault.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.DBValue) Then
+            If CLng(Val(_typClientPref_WMSDefault.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 bAllowNegatives = True
             Else
                 bAllowNegatives = False

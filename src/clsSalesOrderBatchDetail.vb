@@ -392,7 +392,7 @@ Public Class clsSalesOrderBatchDetail
                 GetSQL_RollbackReservations &= " AND (WMS_ProdWHBatchBin.UseByDate = Lines.UseByDate OR (WMS_ProdWHBatchBin.UseByDate IS NULL AND Lines.UseByDate IS NULL)) " & vbNewLine
                 GetSQL_RollbackReservations &= " AND (WMS_ProdWHBatchBin.MfgDate = Lines.MfgDate OR (WMS_ProdWHBatchBin.MfgDate IS NULL AND Lines.MfgDate IS NULL)) " & vbNewLine
                 GetSQL_RollbackReservations &= ")" & vbNewLine
-            ElseIf (lPrevStatusID <> GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 1, ReturnTypes.ID, False)) And (lPrevStatusID <> GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 2, ReturnTypes.ID, False)) Then
+            ElseIf (lPrevStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 1, ReturnTypes.ID, False)) And (lPrevStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 2, ReturnTypes.ID, False)) Then
                 GetSQL_RollbackReservations &= "           UPDATE " & vbNewLine
                 GetSQL_RollbackReservations &= "              [WMS_ProdWHBatchBin] " & vbNewLine
                 GetSQL_RollbackReservations &= "           SET " & vbNewLine
@@ -469,7 +469,7 @@ Public Class clsSalesOrderBatchDetail
             dtsTemp = typConnection.dbcConnector.GetDataSet(strSQL)
             Dim lProductID As Long
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                     'No data exists

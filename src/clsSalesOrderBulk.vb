@@ -30,7 +30,7 @@ Public Class clsSalesOrderBulk
                         ' A lock check that returns anything other than TrueValue shows a message
                         ' naming the order number and skips this order's header update and line
                         ' save.
-                        If clsRecordLock.CheckLock(lRecLockType, lstOrders(lR).ID, True, typConnection, msg, "", 0) <> DBConnector.TrueFalseErrorType.TrueValue Then
+                        If clsRecordLock.CheckLock(lRecLockType, lstOrders(lR).ID, True, typConnection, msg, "", 0) <> DBConnector.TrueFalseErrorType.True Then
                             typConnection.chlHandler.MLMsg_Handler("clsSalesOrderBulk_1", MsgBoxStyle.Exclamation, lstOrders(lR).OrderNo)
                             success = False
                         End If
@@ -282,11 +282,11 @@ Public Class clsSalesOrderBulk
             strSQL = "SELECT COUNT(ID) AS NumLines FROM SalesOrderLine WHERE SalesOrderID = " & typOrderLine.SalesOrderID
             Dim dsType As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsType)
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     ' On a query error success stays False, so the caller stops deleting and rolls
                     ' back.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     ' With no lines left for the order there is nothing to delete, so this counts
                     ' as success.
                     If Val(dsType.Tables(0).Rows(0).Item("NumLines").ToString) = 0 Then

@@ -24,7 +24,7 @@ Public Class clsSalesOrderBulkSlipDelivRun
 							typResults.SalesOrderBulkSlipID = drDataRow("SalesOrderBulkSlipID")
 							typResults.DeliveryRunID = drDataRow("DeliveryRunID")
 					drDataRow = Nothing
-				Case TrueFalseErrorType.Err_Retrieving_Data
+				Case TrueFalseErrorType.Error
 						typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 			End Select
 		Catch ex As Exception
@@ -208,7 +208,7 @@ Public Class clsSalesOrderBulkSlipDelivRun
 						typResult.Add(typSalesBulkSlipDeliveryRun)
 					Next iLoop
 
-				Case TrueFalseErrorType.Err_Retrieving_Data
+				Case TrueFalseErrorType.Error
 						typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 			End Select
 		Catch ex As Exception

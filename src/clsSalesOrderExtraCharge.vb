@@ -18,7 +18,7 @@ Public Class clsSalesOrderExtraCharge
         Dim typSalesOrderExtraCharge As New cls_SalesOrderExtraCharge
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case -1
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case 0
                     Dim dtrDataRow As DataRow
@@ -293,7 +293,7 @@ Public Class clsSalesOrderExtraCharge
             sSQL = GetSQL_SalesOrderExtraCharge(typConnection, "WHERE SalesOrderID = " & lSalesOrderID, "")
             GetSalesOrderExtraCharges = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(GetSalesOrderExtraCharges)
-                Case -1
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' On a reported error, the dataset is returned without populating the order's
                     ' array.

@@ -32,7 +32,7 @@ Public Class clsSalesOrderExtraCharge_Template
           End With
 
 
-        Case DBConnector.TrueFalseErrorType.Err
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
       End Select
 

@@ -47,39 +47,39 @@ Public Class clsSalesOrderFinancialStatusVariables
                 ' not listed below. DBNull values come back as "".
                 If .Count = 1 Then
                     Select Case eReturnField
-                        Case ManageParameters.ReturnTypes.Description_T
+                        Case ManageParameters.ReturnTypes.Description
                             GetStatus = .Item(0).Item("Description").ToString
-                        Case ManageParameters.ReturnTypes.ID_L
+                        Case ManageParameters.ReturnTypes.ID
                             GetStatus = .Item(0).Item("ID").ToString
-                        Case ManageParameters.ReturnTypes.NumField1_L
+                        Case ManageParameters.ReturnTypes.NumField1
                             GetStatus = .Item(0).Item("NumField1").ToString
-                        Case ManageParameters.ReturnTypes.NumField2_L
+                        Case ManageParameters.ReturnTypes.NumField2
                             GetStatus = .Item(0).Item("NumField2").ToString
-                        Case ManageParameters.ReturnTypes.NumField3_L
+                        Case ManageParameters.ReturnTypes.NumField3
                             GetStatus = .Item(0).Item("NumField3").ToString
-                        Case ManageParameters.ReturnTypes.NumField4_L
+                        Case ManageParameters.ReturnTypes.NumField4
                             GetStatus = .Item(0).Item("NumField4").ToString
-                        Case ManageParameters.ReturnTypes.NumField5_L
+                        Case ManageParameters.ReturnTypes.NumField5
                             GetStatus = .Item(0).Item("NumField5").ToString
-                        Case ManageParameters.ReturnTypes.FlagField1_L
+                        Case ManageParameters.ReturnTypes.FlagField1
                             GetStatus = .Item(0).Item("FlagField1").ToString
-                        Case ManageParameters.ReturnTypes.FlagField2_L
+                        Case ManageParameters.ReturnTypes.FlagField2
                             GetStatus = .Item(0).Item("FlagField2").ToString
-                        Case ManageParameters.ReturnTypes.FlagField3_L
+                        Case ManageParameters.ReturnTypes.FlagField3
                             GetStatus = .Item(0).Item("FlagField3").ToString
-                        Case ManageParameters.ReturnTypes.FlagField4_L
+                        Case ManageParameters.ReturnTypes.FlagField4
                             GetStatus = .Item(0).Item("FlagField4").ToString
-                        Case ManageParameters.ReturnTypes.FlagField5_L
+                        Case ManageParameters.ReturnTypes.FlagField5
                             GetStatus = .Item(0).Item("FlagField5").ToString
-                        Case ManageParameters.ReturnTypes.TextField1_L
+                        Case ManageParameters.ReturnTypes.TextField1
                             GetStatus = .Item(0).Item("TextField1").ToString
-                        Case ManageParameters.ReturnTypes.TextField2_L
+                        Case ManageParameters.ReturnTypes.TextField2
                             GetStatus = .Item(0).Item("TextField2").ToString
-                        Case ManageParameters.ReturnTypes.TextField3_L
+                        Case ManageParameters.ReturnTypes.TextField3
                             GetStatus = .Item(0).Item("TextField3").ToString
-                        Case ManageParameters.ReturnTypes.TextField4_L
+                        Case ManageParameters.ReturnTypes.TextField4
                             GetStatus = .Item(0).Item("TextField4").ToString
-                        Case ManageParameters.ReturnTypes.TextField5_L
+                        Case ManageParameters.ReturnTypes.TextField5
                             GetStatus = .Item(0).Item("TextField5").ToString
                     End Select
                 End If

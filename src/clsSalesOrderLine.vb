@@ -26,9 +26,9 @@ Public Class clsSalesOrderLine
         Dim typSalesOrderLine As New cls_SalesOrderLine
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.TF_IsNot
+                Case TrueFalseErrorType.False
                     typSalesOrderLine = Populate_SalesOrderLine(dtsDataset.Tables(0).Rows(lRow), typConnection, bDoNotPopulateExtraFields)
-                Case TrueFalseErrorType.TF_Error
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -282,11 +282,11 @@ Public Class clsSalesOrderLine
                         ' NonInventory is reset on every save and recomputed from the order type.
                         ' The line number passed is the array position plus one, not the stored
                         ' LineNumber.
-                        .NonInventory = YesNoType.NO
+                        .NonInventory = YesNoType.No
 
                         If bOrderNonInvType Then
                             If IsNonInventoryLine(typSalesOrder.OrderTypeID, i + 1, typConnection) Then
-                                .NonInventory = YesNoType.YES
+                                .NonInventory = YesNoType.Yes
                             End If
 
                         End If
@@ -301,7 +301,7 @@ Public Class clsSalesOrderLine
                         ' A price change is audited only when manual pricing applied before or
                         ' after the edit, and only if the unit price or discount differs from the
                         ' loaded values.
-                        If .ManualPrice = YesNoType.YES Or ._OrigManualPrice = YesNoType.YES Then
+                        If .ManualPrice = YesNoType.Yes Or ._OrigManualPrice = YesNoType.Yes Then
                             If Not ._OrigUnitPrice = CDbl(.UnitPrice) Or Not ._OrigDiscPercentage = .DiscPercentage Then
                                 bSuccess = DBStructure.clsSalesOrderLineAudit.InsertSalesOrderLineAudit(typSalesOrder.SalesOrderLines(i), typConnection)
                                 If bSuccess = False Then
@@ -313,7 +313,7 @@ Public Class clsSalesOrderLine
                 Next
                 Return True
             Else
-                If typSalesOrder.IsCreditNote = YesNoType.NO Then
+                If typSalesOrder.IsCreditNote = YesNoType.No Then
                     If typSalesOrder._OrigOperationalStatusID = clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Picked, typConnection) Then
                         WasPicked = True
                     End If
@@ -345,11 +345,11 @@ Public Class clsSalesOrderLine
                     With typSalesOrder.SalesOrderLines(i)
                         ' Same recomputation as the financial path: the array position plus one is
                         ' used as the line number.
-                        .NonInventory = YesNoType.NO
+                        .NonInventory = YesNoType.No
 
                         If bOrderNonInvType Then
                             If IsNonInventoryLine(typSalesOrder.OrderTypeID, i + 1, typConnection) Then
-                                .NonInventory = YesNoType.YES
+                                .NonInventory = YesNoType.Yes
                             End If
                         End If
 
@@ -357,7 +357,7 @@ Public Class clsSalesOrderLine
                             ' Only lines already in the database are deleted. Credit note lines
                             ' are kept unless bDeleteCNLines is set. Deleted lines that were never
                             ' saved are skipped.
-                            If typSalesOrder.SalesOrderLines(i).ID > 0 And (typSalesOrder.IsCreditNote = YesNoType.NO Or bDeleteCNLines) Then
+                            If typSalesOrder.SalesOrderLines(i).ID > 0 And (typSalesOrder.IsCreditNote = YesNoType.No Or bDeleteCNLines) Then
                                 ' Passing product 0 with the line ID makes AddRecentProduct read
                                 ' the product from the stored line. That is why this must run
                                 ' before the DELETE: afterwards the lookup finds no row and
@@ -379,7 +379,7 @@ Public Class clsSalesOrderLine
                             ' At despatch the cost is refreshed from the product cost for the
                             ' order's despatch date. Credit notes and lines with ManualCost set
                             ' are left alone.
-                            If bDespatch And typSalesOrder.IsCreditNote <> YesNoType.YES And .ManualCost = YesNoType.NO Then
+                            If bDespatch And typSalesOrder.IsCreditNote <> YesNoType.Yes And .ManualCost = YesNoType.No Then
                                 typProdCost = Pricing.clsProductCost.GetProductCost(typSalesOrder.DespatchDate, .ProductID, typConnection.chlHandler, typConnection.prmParameters)
                                 .UnitCost = typProdCost.CostPrice
                                 .ProductCostProvisionalFlag = typProdCost.ProvisionalFlag
@@ -393,7 +393,7 @@ Public Class clsSalesOrderLine
                             ' SOHQuantity is the quantity that gets committed. Credit notes use
                             ' the shipped quantity. Other orders use the larger of ordered and
                             ' shipped. Example: 5 ordered, 7 shipped, 12 per unit gives 84.
-                            If typSalesOrder.IsCreditNote = YesNoType.YES Then
+                            If typSalesOrder.IsCreditNote = YesNoType.Yes Then
                                 .SOHQuantity = .QtyShipped * ._UOMConvQty
                             Else
                                 If .QtyOrdered > .QtyShipped Then
@@ -431,7 +431,7 @@ Public Class clsSalesOrderLine
                             ' or despatch date changed and the line still has a quantity. A
                             ' product swap records both the new and the old product.
                             If (._OrigProductID <> .ProductID Or ._OrigQtyOrdered <> .QtyOrdered Or ._OrigDespatchDate <> .DespatchDate) And .QtyOrdered > 0 Then
-                                If typSalesOrder.IsCreditNote = YesNoType.NO Then
+                                If typSalesOrder.IsCreditNote = YesNoType.No Then
                                     bSuccess = DBStructure.clsSalesOrderLine.AddRecentProduct(.ProductID, typSalesOrder.WarehouseID, typConnection)
                                     If bSuccess And ._OrigProductID > 0 And ._OrigProductID <> .ProductID Then
                                         bSuccess = DBStructure.clsSalesOrderLine.AddRecentProduct(._OrigProductID, typSalesOrder.WarehouseID, typConnection)
@@ -447,7 +447,7 @@ Public Class clsSalesOrderLine
                             End If
                             With typSalesOrder.SalesOrderLines(i)
                                 ' Same audit rule as the financial-only path.
-                                If .ManualPrice = YesNoType.YES Or ._OrigManualPrice = YesNoType.YES Then
+                                If .ManualPrice = YesNoType.Yes Or ._OrigManualPrice = YesNoType.Yes Then
                                     If Not ._OrigUnitPrice = CDbl(.UnitPrice) Or Not ._OrigDiscPercentage = .DiscPercentage Then
                                         bSuccess = DBStructure.clsSalesOrderLineAudit.InsertSalesOrderLineAudit(typSalesOrder.SalesOrderLines(i), typConnection)
                                         If bSuccess = False Then
@@ -489,7 +489,7 @@ Public Class clsSalesOrderLine
                 Next
 
                 ''This has to be done after the lines are created, otherwise new lines cannot be picked in the stock tran class
-                If bDespatch = False And typSalesOrder.IsCreditNote = YesNoType.NO Then
+                If bDespatch = False And typSalesOrder.IsCreditNote = YesNoType.No Then
                     ' ReApplyCommittments works from the current status, but the rollback above
                     ' used _OrigOperationalStatusID. So an order leaving forecast moves its
                     ' quantity between columns. For example, 24 units come off FcstCommittedQty
@@ -505,9 +505,9 @@ Public Class clsSalesOrderLine
                 ' Reservations are skipped on despatch, for credit notes, and for the statuses
                 ' held in SALES_ORDER_PHYSICAL_STATUS params 1 and 2. WasPicked is only set for
                 ' non-credit orders, which are the only ones that reach here.
-                If bDespatch = False And typSalesOrder.IsCreditNote = YesNoType.NO And
-                    typSalesOrder.OperationalStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 1, ManageParameters.ReturnTypes.rtNumField4, False) _
-                    And typSalesOrder.OperationalStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.rtNumField4, False) Then
+                If bDespatch = False And typSalesOrder.IsCreditNote = YesNoType.No And
+                    typSalesOrder.OperationalStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 1, ManageParameters.ReturnTypes.NumField4, False) _
+                    And typSalesOrder.OperationalStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.NumField4, False) Then
 
                     With typSalesOrder
                         bSuccess = UpdateReservations(lPrincipalID, .WarehouseID, .SalesOrderLines, WasPicked, typSalesOrder.DispatchBinID, typConnection)
@@ -1092,13 +1092,13 @@ Public Class clsSalesOrderLine
 
             sSQLStr = sSQLStr & " LEFT JOIN [WMS_CustomerProduct] AS [CustProd] ON (" & vbCrLf
             sSQLStr = sSQLStr & " [CustProd].[ProductID] = [Product].[ID] "
-            sSQLStr = sSQLStr & " AND [CustProd].[Active] = " & YesNoType.YES
+            sSQLStr = sSQLStr & " AND [CustProd].[Active] = " & YesNoType.Yes
             sSQLStr = sSQLStr & " AND ([CustProd].[CustomerID] = SalesOrder.CustomerID OR (Debtor.ParentID > 0 AND [CustProd].[CustomerID] = Debtor.ParentID AND debtor.id not in (select [CustomerID] from wms_customerproduct where productid = product.id  and active = 1)))"
             sSQLStr = sSQLStr & " ) " & vbCrLf
 
             sSQLStr = sSQLStr & " LEFT JOIN [WMS_CustomerProduct] AS [ParentCustProd] ON (" & vbCrLf
             sSQLStr = sSQLStr & " [ParentCustProd].[ProductID] = [Product].[ID] "
-            sSQLStr = sSQLStr & " AND [ParentCustProd].[Active] = " & YesNoType.YES
+            sSQLStr = sSQLStr & " AND [ParentCustProd].[Active] = " & YesNoType.Yes
             sSQLStr = sSQLStr & " AND (Debtor.ParentID > 0 AND [ParentCustProd].[CustomerID] = Debtor.ParentID AND debtor.id not in (select [CustomerID] from wms_customerproduct where productid = product.id and active = 1))"
             sSQLStr = sSQLStr & " ) " & vbCrLf
 
@@ -1252,7 +1252,7 @@ Public Class clsSalesOrderLine
             ' Execute SQL Statement
             IsEmpty = typConnection.dbcConnector.DatasetIsEmpty(dtsSalesOrderLine)
             Select Case IsEmpty
-                Case TrueFalseErrorType.TF_IsNot
+                Case TrueFalseErrorType.False
                     ReDim typSalesOrderLines(dtsSalesOrderLine.Tables(0).Rows.Count - 1)
                     For i As Integer = 0 To dtsSalesOrderLine.Tables(0).Rows.Count - 1
                         typSalesOrderLines(i) = Populate_SalesOrderLine(dtsSalesOrderLine, i, typConnection)
@@ -1264,7 +1264,7 @@ Public Class clsSalesOrderLine
                         End If
 
                     Next
-                Case TrueFalseErrorType.TF_Error
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -1288,7 +1288,7 @@ Public Class clsSalesOrderLine
             Dim sSQLStr As String = GetSQL_SalesOrderLine(typConnection, sWhereClause, True)
             Dim dtsLine As DataSet = typConnection.dbcConnector.GetDataSet(sSQLStr)
             Dim IsEmpty As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsLine)
-            If IsEmpty = TrueFalseErrorType.TF_Error Then
+            If IsEmpty = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException,
                     MsgBoxStyle.Critical)
                 Return typSalesOrderLines
@@ -1371,7 +1371,7 @@ Public Class clsSalesOrderLine
             ' Check for Error
             IsEmpty = typConnection.dbcConnector.DatasetIsEmpty(dtsSalesOrderLine)
             Select Case IsEmpty
-                Case TrueFalseErrorType.TF_Error
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Case Else
@@ -1528,7 +1528,7 @@ Public Class clsSalesOrderLine
                     ' Only lines that are not deleted, not financial credits, and flagged
                     ' inventory on both the product and the line move stock. Each such line gets
                     ' one transaction per batch detail.
-                    If Not ._IsDeleted And Not .FinancialCredit = YesNoType.YES And ._NonInventory = YesNoType.NO And .NonInventory = YesNoType.NO Then
+                    If Not ._IsDeleted And Not .FinancialCredit = YesNoType.Yes And ._NonInventory = YesNoType.No And .NonInventory = YesNoType.No Then
                         For j = 0 To .BatchDetailLines.Count - 1
                             typStockTran = New cls_WMS_StockTransaction
                             With typStockTran
@@ -1630,14 +1630,14 @@ Public Class clsSalesOrderLine
 
                     ' Lines whose ManualCost is NO only get their provisional flag cleared. The
                     ' costing below runs for every other line.
-                    If .ManualCost = YesNoType.NO Then
+                    If .ManualCost = YesNoType.No Then
                         sSQL = "UPDATE SalesOrderLine SET ProductCostProvisionalFlag = 0 "
                         sSQL = sSQL & " WHERE ID = " & SOLine.ID
                         bSucces = typConnection.dbcConnector.ExecSQL(sSQL)
                         Continue For
                     End If
 
-                    If ._IsDeleted Or .FinancialCredit = YesNoType.YES Or ._NonInventory <> YesNoType.NO Or .NonInventory <> YesNoType.NO Then Continue For
+                    If ._IsDeleted Or .FinancialCredit = YesNoType.Yes Or ._NonInventory <> YesNoType.No Or .NonInventory <> YesNoType.No Then Continue For
 
                     ''set the costdate for getting the product cost
                     dcLineTotalCost = 0
@@ -1676,7 +1676,7 @@ Public Class clsSalesOrderLine
                         sSQL = sSQL & " Where POL.ProductID = " & SOLine.ProductID & " and POL.QtyReceived > 0 "
                         sSQL = sSQL & " Order by PO.CostsNotUpdated asc, PO.ReceiptDate desc "
                         dtsCost = typConnection.dbcConnector.GetDataSet(sSQL)
-                        If typConnection.dbcConnector.DatasetIsEmpty(dtsCost) = TrueFalseErrorType.TF_IsNot Then
+                        If typConnection.dbcConnector.DatasetIsEmpty(dtsCost) = TrueFalseErrorType.False Then
                             dcLatestCost = Val(dtsCost.Tables(0).Rows(0)("LocalLandedUnitCost").ToString)
                         End If
                         sSQL = "UPDATE SalesOrderLine SET UnitCost = " & dcLatestCost
@@ -1685,7 +1685,7 @@ Public Class clsSalesOrderLine
                         bSucces = typConnection.dbcConnector.ExecSQL(sSQL)
 
                         SOLine.UnitCost = dcLatestCost
-                        SOLine.ProductCostProvisionalFlag = YesNoType.YES
+                        SOLine.ProductCostProvisionalFlag = YesNoType.Yes
                         Continue For
                     End If
 
@@ -1718,7 +1718,7 @@ Public Class clsSalesOrderLine
                         dcBatchTotalCost = 0
 
                         dcLatestCost = dcProductCost
-                        If typConnection.dbcConnector.DatasetIsEmpty(dtsCost) = TrueFalseErrorType.TF_IsNot Then
+                        If typConnection.dbcConnector.DatasetIsEmpty(dtsCost) = TrueFalseErrorType.False Then
                             For Each rowCost As DataRow In dtsCost.Tables(0).Rows
                                 QtyOrdered = rowCost("SOHQty")
                                 dctmpCost = rowCost("LocalLandedUnitCost")
@@ -1828,9 +1828,9 @@ Public Class clsSalesOrderLine
             Dim sSQL As String = "SELECT MAX(LineNumber) AS LineNumber FROM SalesOrderLine WHERE SalesOrderID = " & lSalesOrderID
             Dim dtsLine As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsLine)
-                Case TrueFalseErrorType.TF_IsNot
+                Case TrueFalseErrorType.False
                     Return Val(dtsLine.Tables(0).Rows(0).Item("LineNumber").ToString)
-                Case TrueFalseErrorType.TF_Error
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -1856,7 +1856,7 @@ Public Class clsSalesOrderLine
             sSql = sSql & " WHERE SOT.ID = " & lSalesOrderTypeID
             sSql = sSql & " AND SOTNON.NumField1 > 1 " '' 2 last line or 3 defined lines non-inventory
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSql)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = TrueFalseErrorType.TF_IsNot Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = TrueFalseErrorType.False Then
                 iNonInvTypeENum = Val(dtsTemp.Tables(0).Rows(0)("NonInventoryENum").ToString)
             End If
             If iNonInvTypeENum = 2 Then Return True
@@ -1888,7 +1888,7 @@ Public Class clsSalesOrderLine
             sSql = sSql & " join Param as SOTNON on sotnon.id = SOT.Numfield2 "
             sSql = sSql & " WHERE SOT.ID = " & lSalesOrderTypeID
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSql)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = TrueFalseErrorType.TF_IsNot Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = TrueFalseErrorType.False Then
                 iNonInvTypeENum = Val(dtsTemp.Tables(0).Rows(0)("NonInventoryENum").ToString)
             End If
             If iNonInvTypeENum > 1 Then Return True
@@ -1917,7 +1917,7 @@ Public Class clsSalesOrderLine
             End If
             Dim dtsSalesOrderLine As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsSalesOrderLine) = TrueFalseErrorType.TF_IsNot Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsSalesOrderLine) = TrueFalseErrorType.False Then
                 If IsDBNull(dtsSalesOrderLine.Tables(0).Rows(0).Item(0)) Then ' this might never happen now
                     Return False
                 End If
@@ -2143,12 +2143,12 @@ Public Class clsSalesOrderLine
             dtsDetails = chlHandler.DatabaseObject.GetDataSet(sSQLStr)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDetails)
-                Case TrueFalseErrorType.TF_Error
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.TF_True
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.TF_False
+                Case TrueFalseErrorType.False
                     Dim i As Integer = dtsDetails.Tables(0).Rows.Count
                     If i > 1 Then Return False
                     sCode = dtsDetails.Tables(0).Rows(0).Item("OrderNo")
@@ -2190,13 +2190,13 @@ Public Class clsSalesOrderLine
             sSQL = sSQL & " ORDER BY SOL.PurchaseOrderLineID DESC, SOL.ID "
             dtsProduct = typConnection.chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case typConnection.chlHandler.DatabaseObject.DatasetIsEmpty(dtsProduct)
-                Case TrueFalseErrorType.TF_Error
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     ' An order with no line for the product gives PRODUCT in both modes.
                     Return "PRODUCT"
-                Case TrueFalseErrorType.TF_True
+                Case TrueFalseErrorType.True
                     Return "PRODUCT"
-                Case TrueFalseErrorType.TF_False
+                Case TrueFalseErrorType.False
                     If dtsProduct.Tables(0).Rows.Count = 0 Then
                         If bLink = False And Not QtyOrdered = 0 Then
                             Return "PRODUCT"

@@ -16,7 +16,7 @@ Public Class clsSalesOrderLineAudit
 			' its defaults.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-				Case DBConnector.TrueFalseErrorType.No_Error
+				Case DBConnector.TrueFalseErrorType.False
 					' The row index is converted to Integer, so lRow must be a valid row number
 					' within Integer range.
 					dtrTempDataView = dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -39,7 +39,7 @@ Public Class clsSalesOrderLineAudit
 
 					dtrTempDataView = Nothing
 
-				Case DBConnector.TrueFalseErrorType.Error_Encountered
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
 
 			End Select

@@ -18,7 +18,7 @@ Public Class clsSalesOrderLine_Quote
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
 
@@ -625,7 +625,7 @@ Public Class clsSalesOrderLine_Quote
             dtsDataset = GetSalesOrderLinesDataset(lSalesOrderID, typConnection)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
 
@@ -692,7 +692,7 @@ Public Class clsSalesOrderLine_Quote
             dtsDS = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDS)
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 ' Case Else also covers an empty result. The table still gets its key and
@@ -832,15 +832,15 @@ Public Class clsSalesOrderLine_Quote
             sSQL &= " LEFT JOIN Debtor_ML ON (Debtor_ML.DebtorID = Debtor.ID "
             sSQL &= " AND Debtor_ML.LanguageID = " & chlHandler.Language.CurrentLanguageID & ")"
             Select Case eSearch
-                Case AdvancedTextBox.eSearchField.Search_ID
+                Case AdvancedTextBox.eSearchField.ID
                     sSQL &= " WHERE SalesOrderLine_Quote.ID = " & lID
 
-                Case AdvancedTextBox.eSearchField.Search_Code
+                Case AdvancedTextBox.eSearchField.Code
                     sSQL &= " WHERE SalesOrder_Quote.OrderNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
-                Case AdvancedTextBox.eSearchField.Search_Description
+                Case AdvancedTextBox.eSearchField.Description
 
-                Case AdvancedTextBox.eSearchField.Search_Extra1
+                Case AdvancedTextBox.eSearchField.Description
                     ' This criterion matches no row on purpose, so that search mode always returns
                     ' False.
                     sSQL &= " WHERE SalesOrderLine_Quote.ID = -1 "
@@ -853,7 +853,7 @@ Public Class clsSalesOrderLine_Quote
 
             Dim dsTemp As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dsTemp)
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, vbCritical)
                     Return False
                 Case TrueFalseErrorType.True

@@ -14,7 +14,7 @@ Public Class clsSalesOrderLine_Template
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.NotSet
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         ' Every column converted here without an IsDBNull check must be non-null.
                         ' A null throws, goes to the error handler, and leaves the rest of the
@@ -114,7 +114,7 @@ Public Class clsSalesOrderLine_Template
                         ' the line a new identity each time it is reinserted.
                         typSalesOrderLine._OrigLineID = CLng(.Item("ID"))
                     End With
-                Case DBConnector.TrueFalseErrorType.Error_Encountered
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -580,12 +580,12 @@ Error_Handler:
         Try
             Dim dtsDataset As DataSet = GetSalesOrderLinesDataset(lSalesOrderID, typConnection)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.NotSet
+                Case DBConnector.TrueFalseErrorType.False
                     ReDim typSalesOrderLines(dtsDataset.Tables(0).Rows.Count - 1)
                     For lRow = 0 To dtsDataset.Tables(0).Rows.Count - 1
                         typSalesOrderLines(lRow) = Populate_SalesOrderLine(dtsDataset, typConnection, lRow)
                     Next
-                Case DBConnector.TrueFalseErrorType.Error_Encountered
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -670,7 +670,7 @@ Error_Handler:
 
             ' A dataset with no rows goes through unchanged. After a read error is reported, the
             ' dataset is returned without conversion.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error_Encountered Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dtsData, "")
@@ -797,15 +797,15 @@ Error_Handler:
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsData)
 
-                Case DBConnector.TrueFalseErrorType.Error_Encountered
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     GoTo Error_Handler
 
-                Case DBConnector.TrueFalseErrorType.NoData
+                Case DBConnector.TrueFalseErrorType.True
                     'record not found
                     GoTo Error_Handler
 
-                Case DBConnector.TrueFalseErrorType.NotSet
+                Case DBConnector.TrueFalseErrorType.False
                     ' A code search matches every line on that template's order number. It
                     ' succeeds only when exactly one line matches, which needs the product filter
                     ' when the order has several lines.

@@ -97,7 +97,7 @@ Public Class clsSalesOrderMakeProduct
             ' The prompt is offered only when PROMPT_MAKE_JOB holds the same numeric value as the
             ' Yes setting.
             If Val(defVar.GetValue("PROMPT_MAKE_JOB", clsDefaultValueVar.EnumReturnValue.DefaultValue)) <> _
-            Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.TypeYes, CType(6, ManageParameters.ReturnTypes))) Then
+            Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, CType(6, ManageParameters.ReturnTypes))) Then
                 'don't try anything and get out of here
                 Return False
             End If
@@ -113,7 +113,7 @@ Public Class clsSalesOrderMakeProduct
             End If
 
             'Physical Status "Forecast" ID
-            lOperationalStatusID_Forecast = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.[String], _
+            lOperationalStatusID_Forecast = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.NumField1, _
                                                                                       9, ManageParameters.SearchParam_SortByTypes.ID))
             'first look through and see which orders are being amended or made and collate what things need to be made
             bAtLeastOnceInAdd = False
@@ -396,7 +396,7 @@ Public Class clsSalesOrderMakeProduct
                     'product not in data-set and no batch no exists: warn user
                     Dim tmpMakeOrderLine As New cls_MakeOrderLine
                     typProduct = clsProduct.GetProduct(typConnection, typSalesOrder.SalesOrderLines(lSOLIdx).ProductID, False, False)
-                    If typProduct.MakeItem = DBConnector.YesNoType.TypeYes Then
+                    If typProduct.MakeItem = DBConnector.YesNoType.Yes Then
                         'the product isn't mentioned in the data set
                         'therefore has been deleted from the sales order
                         'see if there is a master batch code against this product
@@ -542,7 +542,7 @@ Public Class clsSalesOrderMakeProduct
 
                     typProduct = clsProduct.GetProduct(typConnection, typSalesOrderLine.ProductID, False, False)
 
-                    If typProduct.MakeItem = DBConnector.YesNoType.TypeYes Then
+                    If typProduct.MakeItem = DBConnector.YesNoType.Yes Then
                         'then it's got a make item on the end so add the code to the list
 
                         bMakeProductOrdered = True
@@ -725,7 +725,7 @@ Public Class clsSalesOrderMakeProduct
                     'check  if product is a make item
                     typProduct = clsProduct.GetProduct(typConnection, typSalesOrderLine.ProductID, False, False)
                     'if so cancel the master batch
-                    If typProduct.MakeItem = DBConnector.YesNoType.TypeYes Then
+                    If typProduct.MakeItem = DBConnector.YesNoType.Yes Then
                         If strSOLineIDs <> "" Then
                             strSOLineIDs = strSOLineIDs & ","
                         End If
@@ -752,7 +752,7 @@ Public Class clsSalesOrderMakeProduct
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBatches)
 
-                    Case DBConnector.TrueFalseErrorType.TypeFalse
+                    Case DBConnector.TrueFalseErrorType.False
                         'so there are batches to be cancelled
                         'work out what they are:
                         For Each typDataRow In dtsBatches.Tables(0).DefaultView
@@ -781,13 +781,13 @@ Public Class clsSalesOrderMakeProduct
                                                                                         False, Nothing, Nothing)
                         Next
 
-                    Case DBConnector.TrueFalseErrorType.TypeError
+                    Case DBConnector.TrueFalseErrorType.Error
                         'Data error has occured
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                                 typConnection.dbcConnector.GetErrorException, _
                                                                 MsgBoxStyle.Critical)
 
-                    Case DBConnector.TrueFalseErrorType.TypeTrue
+                    Case DBConnector.TrueFalseErrorType.True
                         CancelAssocMasterBatches = True
 
                 End Select
@@ -838,7 +838,7 @@ Public Class clsSalesOrderMakeProduct
                     'check  if product is a make item
                     typProduct = clsProduct.GetProduct(typConnection, typSalesOrderLine.ProductID, False, False)
                     'if so amend the master batch
-                    If typProduct.MakeItem = DBConnector.YesNoType.TypeYes Then
+                    If typProduct.MakeItem = DBConnector.YesNoType.Yes Then
                         If strSOLineIDs <> "" Then
                             strSOLineIDs = strSOLineIDs & ","
                         End If
@@ -861,7 +861,7 @@ Public Class clsSalesOrderMakeProduct
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsBatches)
 
-                    Case DBConnector.TrueFalseErrorType.TypeFalse
+                    Case DBConnector.TrueFalseErrorType.False
                         'so there are batches to be changed
                         'only change them to confirmed and leave their details as entered.
                         'change back:
@@ -871,13 +871,13 @@ Public Class clsSalesOrderMakeProduct
                             ChangeStatusOfAssocMasterBatches = clsMasterBatch.ConfirmMasterBatch(typDataRow(0), typConnection, False)
                         Next
 
-                    Case DBConnector.TrueFalseErrorType.TypeError
+                    Case DBConnector.TrueFalseErrorType.Error
                         'Data error has occured
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                                 typConnection.dbcConnector.GetErrorException, _
                                                                 MsgBoxStyle.Critical)
 
-                    Case DBConnector.TrueFalseErrorType.TypeTrue
+                    Case DBConnector.TrueFalseErrorType.True
                         'No data to change.
                         ChangeStatusOfAssocMasterBatches = True
 

@@ -13,8 +13,8 @@ Public Class clsSalesOrderPackage
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.TrueValue    'If true then the dataset is empty - do not throw error
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.True    'If true then the dataset is empty - do not throw error
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
 
                         typReturn.ID = .Item("ID")
@@ -24,7 +24,7 @@ Public Class clsSalesOrderPackage
 
                     End With
 
-                Case TrueFalseErrorType.Error_Encountered
+                Case TrueFalseErrorType.Error
                     'some error occurred, display error message
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -315,13 +315,13 @@ Public Class clsSalesOrderPackage
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case TrueFalseErrorType.TrueValue    'If true then the dataset is empty - do not throw error
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.True    'If true then the dataset is empty - do not throw error
+                Case TrueFalseErrorType.False
                     For iCount As Integer = 0 To dsData.Tables(0).Rows.Count - 1
                         lstPackages.Add(Populate_SalesOrderPackage(dsData, typConnection, iCount))
                     Next
                     'some error occurred, display error message
-                Case TrueFalseErrorType.Error_Encountered
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 

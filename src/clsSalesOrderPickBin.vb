@@ -68,7 +68,7 @@ Public Class clsSalesOrderPickBin
                 dstResults = typConnection.dbcConnector.GetDataSet(strSQL)
 
                 'Check that the query was successful....
-                If typConnection.dbcConnector.DatasetIsEmpty(dstResults) = DBConnector.TrueFalseErrorType.True_Error Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dstResults) = DBConnector.TrueFalseErrorType.Error Then
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                            typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' If the first query fails, GetPickBins stays Nothing. A failure in a later
@@ -135,10 +135,10 @@ Public Class clsSalesOrderPickBin
 
             'Check if we need to pick from the negative bins....
             '   bPickNegative = Pick from the negative bins
-            '   TrueFalseErrorType.False_ = Ignore positive bins
+            '   TrueFalseErrorType.False = Ignore positive bins
             '   decRemainingSOHQty <> 0 = Re-check bins if full quantity could not be allocated from positives
             If bPickNegative = True _
-            And typConnection.dbcConnector.DatasetIsEmpty(dstResults) = DBConnector.TrueFalseErrorType.False_ _
+            And typConnection.dbcConnector.DatasetIsEmpty(dstResults) = DBConnector.TrueFalseErrorType.False _
             And decRemainingSOHQty <> 0 Then
 
                 'Loop through each record in the result table....
@@ -204,7 +204,7 @@ Public Class clsSalesOrderPickBin
             'Get the Product details......
             objKitProduct = clsProduct.GetProduct(typConnection, lProductID, False, True)
             ' Negative bins are never picked by this method, in this path or for components.
-            If objKitProduct.IsKitProduct = clsCommonFunctions.DB_NO Or objKitProduct.IsKitAssembledPrePick = DBStructure.clsCommonFunctions.DB_YES Then
+            If objKitProduct.IsKitProduct = DBConnector.YesNoType.No Or objKitProduct.IsKitAssembledPrePick = DBConnector.YesNoType.Yes Then
                 dstData = GetPickBins(dteOrderDate, _
                                       lstPackageIDToBeExcluded, _
                                       lProductID, _
@@ -301,7 +301,7 @@ Public Class clsSalesOrderPickBin
 
             If bNotEnoughStock = True Then
 
-                If typConnection.dbcConnector.DatasetIsEmpty(dstData) <> DBConnector.TrueFalseErrorType.True_Error Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dstData) <> DBConnector.TrueFalseErrorType.Error Then
                     ' Rows from components already covered are removed, so a short kit returns an
                     ' empty table rather than a partial pick.
                     dstData.Tables(0).Rows.Clear()
@@ -539,7 +539,7 @@ Public Class clsSalesOrderPickBin
             End If
 
             If bRequireSlipSheet = True Then
-                strSQL += " AND WMS_Package.IncludeSlipsheet = " & clsCommonFunctions.DB_YES
+                strSQL += " AND WMS_Package.IncludeSlipsheet = " & DBConnector.YesNoType.Yes
             End If
 
             ' Rows come back best first: highest PickRating, then lowest AccessRating, then bin
@@ -662,11 +662,11 @@ Public Class clsSalesOrderPickBin
             Dim dstData As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Dim iError As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dstData)
             Select Case iError
-                Case DBConnector.TrueFalseErrorType.True_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Function
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
                     If IsDBNull(dstData.Tables(0).Rows(0).Item("SOHQty")) = False Then
                         Return CDec(dstData.Tables(0).Rows(0).Item("SOHQty"))
                     End If

@@ -277,8 +277,8 @@ Public Class clsSalesOrderPrint
             ' Only a non-empty dataset is loaded. An error is reported and an empty set is not.
             ' Both return an empty table and leave dteLastUpdated as it was.
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsFormat)
-                Case DBConnector.TrueFalseErrorType.No_DBConnector_Error
-                Case DBConnector.TrueFalseErrorType.Shared_Error
+                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     GoTo HasError
                 Case Else
@@ -347,7 +347,7 @@ HasError:
                 bIsFormatUpdated = True
             Else
                 _lAltFieldID = lAltFieldValueID
-                _typAltFormatLink = _typConnection.prmParameters.GetParamClass("ALT_SO_INVOICE_FORMAT_LINK", SearchParam_SortByTypes.CodeField2, lAltFieldValueID)
+                _typAltFormatLink = _typConnection.prmParameters.GetParamClass("ALT_SO_INVOICE_FORMAT_LINK", SearchParam_SortByTypes.ID, lAltFieldValueID)
             End If
             If _typAltFormatLink.ID = 0 Then
                 GetAlternatePrintFormat = _hstStandardFormats
@@ -412,7 +412,7 @@ HasError:
             _typSalesOrder = clsSalesOrder.GetSalesOrder(lSOID, typConnection, True)
 
             If _typSalesOrder.DestinationID > 0 Then
-                typSenderRec.GetDetails(_typSalesOrder.DestinationID, _sDestCode, "", "", "", , _typConnection.chlHandler)
+                typSenderRec.GetDetails(_typSalesOrder.DestinationID, _sDestCode, "", "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
             End If
 
             _typSalesOrder.SalesOrderLines = clsSalesOrderLine.GetSalesOrderLines(lSOID, typConnection)
@@ -444,8 +444,8 @@ HasError:
             _typDebtor = clsDebtor.GetDebtor(_typInvoice.CustID, _typConnection, True)
             _typDebtorDelivRun = clsDeliveryRun.GetDeliveryRun(_typDebtor.DeliveryRunID, _typConnection)
 
-            _sTerms = _typConnection.prmParameters.GetParamID("TRADING_TERMS", SearchParam_Types.ID, _typDebtor.TermsID, SearchParam_SortByTypes.CodeField1)
-            _sTermsDesc = _typConnection.prmParameters.GetParamID("TRADING_TERMS", SearchParam_Types.ID, _typDebtor.TermsID, SearchParam_SortByTypes.DescField1)
+            _sTerms = _typConnection.prmParameters.GetParamID("TRADING_TERMS", SearchParam_Types.ID, _typDebtor.TermsID, SearchParam_SortByTypes.Description)
+            _sTermsDesc = _typConnection.prmParameters.GetParamID("TRADING_TERMS", SearchParam_Types.ID, _typDebtor.TermsID, SearchParam_SortByTypes.Description)
 
             _dteDateWanted = _typSalesOrder.DeliveryDate
             ' Year 1 is the unset Date value, so the invoice's DateField2 is used instead.
@@ -457,25 +457,25 @@ HasError:
                 _hstStandardFormats = LoadFormats("SALES_ORD_PRINT_FORMAT", _dteLastUpdated, _lCurrentLanguageID)
 
                 _dtsMessages = _typConnection.prmParameters.GetParamDataset("INVOICE_MESSAGE", True, True)
-                If _typConnection.dbcConnector.DatasetIsEmpty(_dtsMessages) = DBConnector.TrueFalseErrorType.Shared_Error Then
+                If _typConnection.dbcConnector.DatasetIsEmpty(_dtsMessages) = DBConnector.TrueFalseErrorType.Error Then
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End If
 
                 _dtsGenericMessages = _typConnection.prmParameters.GetParamDataset("GENERIC_LINE_MESSAGE", True, True)
-                If _typConnection.dbcConnector.DatasetIsEmpty(_dtsGenericMessages) = DBConnector.TrueFalseErrorType.Shared_Error Then
+                If _typConnection.dbcConnector.DatasetIsEmpty(_dtsGenericMessages) = DBConnector.TrueFalseErrorType.Error Then
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End If
 
                 ' Each translation is looked up by its English code; DescField1 holds the text in
                 ' the current language.
-                _sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.CodeOnly, "Reprint", SearchParam_SortByTypes.DescField1)
-                _sTaxInvoice = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.CodeOnly, "TAX INVOICE", SearchParam_SortByTypes.DescField1)
-                _sAdjustmentNote = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.CodeOnly, "ADJUSTMENT NOTE", SearchParam_SortByTypes.DescField1)
-                _sCreditNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.CodeOnly, "Credit No", SearchParam_SortByTypes.DescField1)
-                _sInvoiceNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.CodeOnly, "Invoice No", SearchParam_SortByTypes.DescField1)
-                _sIntOrderNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.CodeOnly, "Int. Order No", SearchParam_SortByTypes.DescField1)
-                _sInvoiceRef = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.CodeOnly, "Invoice Ref", SearchParam_SortByTypes.DescField1)
-                _sCreditReason = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.CodeOnly, "Credit Reason", SearchParam_SortByTypes.DescField1)
+                _sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint", SearchParam_SortByTypes.Description)
+                _sTaxInvoice = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "TAX INVOICE", SearchParam_SortByTypes.Description)
+                _sAdjustmentNote = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "ADJUSTMENT NOTE", SearchParam_SortByTypes.Description)
+                _sCreditNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Credit No", SearchParam_SortByTypes.Description)
+                _sInvoiceNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Invoice No", SearchParam_SortByTypes.Description)
+                _sIntOrderNo = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Int. Order No", SearchParam_SortByTypes.Description)
+                _sInvoiceRef = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Invoice Ref", SearchParam_SortByTypes.Description)
+                _sCreditReason = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Credit Reason", SearchParam_SortByTypes.Description)
 
                 _hstTax = New Hashtable
             Else
@@ -524,15 +524,15 @@ HasError:
             ' Looked up once. GetHeader compares Type_InvCred with it to choose the
             ' adjustment-note titles and labels.
             If _lCreditNoteTypeID = 0 Then
-                _lCreditNoteTypeID = Val(_typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.CodeField2, CStr(InvoiceRecordType.CreditNote), SearchParam_SortByTypes.CodeField3))
+                _lCreditNoteTypeID = Val(_typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, CStr(InvoiceRecordType.CreditNote), SearchParam_SortByTypes.ID))
             End If
 
             Dim lGLAccountRounding As Long = Val(_typDefaultValueVar_POS.GetValue("GLACCOUNT_ROUNDING", clsDefaultValueVar.EnumReturnValue.DefaultValue))
             ' A missing setting reads as 0, and -1 is used so the lookup is not made with ID 0.
             If lGLAccountRounding = 0 Then lGLAccountRounding = -1
-            _sRoundingChargeDesc = _typConnection.prmParameters.GetParamID("SALES_EXTRA_CHARGES", SearchParam_Types.ID, CStr(lGLAccountRounding), SearchParam_SortByTypes.DescField1)
+            _sRoundingChargeDesc = _typConnection.prmParameters.GetParamID("SALES_EXTRA_CHARGES", SearchParam_Types.ID, CStr(lGLAccountRounding), SearchParam_SortByTypes.Description)
 
-            _bSO_VehicleOn = Val(_typDefaultValueVar_SO.GetValue("SO_VEHICLE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.CodeField3)
+            _bSO_VehicleOn = Val(_typDefaultValueVar_SO.GetValue("SO_VEHICLE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)
 
             If _typDefaultValueVar_SO.GetValue_DefaultValue("PRINT_AGING_ON_INVOICE") = clsYesNoVar.Yes(typConnection) Then
                 ' Ageings are requested for the current period as six digits, year then month.
@@ -572,7 +572,7 @@ HasError:
 
                 dts = _typConnection.dbcConnector.GetDataSet(sSQL)
                 eDBreturn = _typConnection.dbcConnector.DatasetIsEmpty(dts)
-                If eDBreturn = DBConnector.TrueFalseErrorType.Shared_Error Then
+                If eDBreturn = DBConnector.TrueFalseErrorType.Error Then
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Else
                     If Not IsDBNull(dts.Tables(0).Rows(0)("TotalReceived")) Then
@@ -589,20 +589,20 @@ HasError:
                     ' closing balance, with ID DESC breaking ties between rows of the same
                     ' RecordDate. No row leaves the balance at 0.
                     sSQL = "SELECT TOP 1 ClosingBalanceAmount FROM FMS_DebtorTransaction WHERE DocumentTypeID = "
-                    Dim iInvoiceRecordType As Integer = clsParamVar.GetEnum(_typConnection, ICS_Enums.enumParameters.INVOICE_RECORD_TYPE, _typInvoice.Type_InvCred, ManageParameters.ReturnTypes.DBValue)
+                    Dim iInvoiceRecordType As Integer = clsParamVar.GetEnum(_typConnection, ICS_Enums.enumParameters.INVOICE_RECORD_TYPE, _typInvoice.Type_InvCred, ManageParameters.ReturnTypes.NumField1)
                     If iInvoiceRecordType = InvoiceRecordType.CreditNote Then
-                        sSQL &= clsParamVar.GetID(_typConnection, ICS_Enums.enumParameters.DOCUMENT_REF_TYPE, 4, ManageParameters.ReturnTypes.DBValue)
+                        sSQL &= clsParamVar.GetID(_typConnection, ICS_Enums.enumParameters.DOCUMENT_REF_TYPE, 4, ManageParameters.ReturnTypes.NumField1)
                     Else
-                        sSQL &= clsParamVar.GetID(_typConnection, ICS_Enums.enumParameters.DOCUMENT_REF_TYPE, 1, ManageParameters.ReturnTypes.DBValue)
+                        sSQL &= clsParamVar.GetID(_typConnection, ICS_Enums.enumParameters.DOCUMENT_REF_TYPE, 1, ManageParameters.ReturnTypes.NumField1)
                     End If
                     sSQL &= " AND DocumentReferenceID = " & _typInvoice.ID
                     sSQL &= " ORDER BY RecordDate DESC, ID DESC"
 
                     dts = _typConnection.dbcConnector.GetDataSet(sSQL)
                     Select Case _typConnection.dbcConnector.DatasetIsEmpty(dts)
-                        Case DBConnector.TrueFalseErrorType.No_DBConnector_Error
+                        Case DBConnector.TrueFalseErrorType.False
                             _decInvoiceCurrentBalance = dts.Tables(0).Rows(0)("ClosingBalanceAmount")
-                        Case DBConnector.TrueFalseErrorType.Shared_Error
+                        Case DBConnector.TrueFalseErrorType.Error
                             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Case Else
                     End Select
@@ -628,7 +628,7 @@ HasError:
             ' off. A copy count above 1 raises a message and is set back to 1. Cancelling leaves
             ' the function before the return value is set, so the caller gets Nothing rather than
             ' an empty array.
-            If _typDefaultValueVar_INV.GetValue_DefaultValue("INVOICE_FORCE_PRINT") = clsYesNoVar.GetValue(_typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.CodeField3) Then
+            If _typDefaultValueVar_INV.GetValue_DefaultValue("INVOICE_FORCE_PRINT") = clsYesNoVar.GetValue(_typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 If prvPreview.ShowPrintDialog(pstPrinterSettings) <> DialogResult.OK Then Exit Function
                 If pstPrinterSettings.Copies > 1 Then
                     _typConnection.chlHandler.MLMsg_Handler("clsManualInvoicePrint_1", MsgBoxStyle.Exclamation)
@@ -723,7 +723,7 @@ HasError:
                     prvPreview.EditingMode = True
                 End If
 
-                bUsePrintPreview = (_typDefaultValueVar_POS.GetValue_DefaultValue("USE_PRINT_PREVIEW") = clsYesNoVar.GetValue(_typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.CodeField3))
+                bUsePrintPreview = (_typDefaultValueVar_POS.GetValue_DefaultValue("USE_PRINT_PREVIEW") = clsYesNoVar.GetValue(_typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID))
                 If (bPreview And pstPrinterSettings Is Nothing) Or bUsePrintPreview Then
                     Dim typPrintingOption As New PrintingOptions
 
@@ -777,9 +777,9 @@ HasError:
             Dim sCopyType As String = ""
             Dim dts As DataSet
 
-            If _typDefaultValueVar_SO.GetValue_DefaultValue("MULTIPLE_SO_INVOICE") = clsYesNoVar.GetValue(_typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.CodeField3) Then
+            If _typDefaultValueVar_SO.GetValue_DefaultValue("MULTIPLE_SO_INVOICE") = clsYesNoVar.GetValue(_typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 dts = _typConnection.prmParameters.GetParamDataset("SO_INVOICE_COPIES", True, True)
-                If _typConnection.dbcConnector.DatasetIsEmpty(dts) = DBConnector.TrueFalseErrorType.Shared_Error Then
+                If _typConnection.dbcConnector.DatasetIsEmpty(dts) = DBConnector.TrueFalseErrorType.Error Then
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Sub
                 End If
@@ -861,7 +861,7 @@ HasError:
             ' The original invoice code is fetched only when a credit note has the ID but not the
             ' code; it feeds %OrderNo% for credit notes.
             If _typInvoice._CreditNotesInvoiceCode = "" And _typInvoice.CreditNotesInvoiceID > 0 Then
-                Call New clsInvoice().GetDetails(_typInvoice.CreditNotesInvoiceID, _typInvoice._CreditNotesInvoiceCode, "", "", "", , _typConnection.chlHandler)
+                Call New clsInvoice().GetDetails(_typInvoice.CreditNotesInvoiceID, _typInvoice._CreditNotesInvoiceCode, "", "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
             End If
 
             ' A positive page height in the header template replaces the 210 default for the whole
@@ -930,7 +930,7 @@ HasError:
                 End With
             End If
 
-            oMFGChassis.GetDetails(_typSalesOrder.NumField1, sChassisNo, "", "", "", , _typConnection.chlHandler)
+            oMFGChassis.GetDetails(_typSalesOrder.NumField1, sChassisNo, "", "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
             oFloorplan = clsMFGFloorPlan.GetMFG_FloorPlan(_typSalesOrder.NumField2, _typConnection)
             oDelRun = clsDeliveryRun.GetDeliveryRun(_typSalesOrder.DeliveryRunID, _typConnection)
             sDelRun = oDelRun.Code
@@ -966,7 +966,7 @@ HasError:
                 stb.Replace("%OrderNo%", Web.HttpUtility.HtmlEncode(_typInvoice._CreditNotesInvoiceCode))
                 If _typSalesOrder.CreditReasonID > 0 Then
                     sCreditReasonDescription = ""
-                    sCreditReasonDescription = _typConnection.prmParameters.GetParamID("SALES_CREDIT_REASON", SearchParam_Types.ID, _typSalesOrder.CreditReasonID, SearchParam_SortByTypes.DescField1)
+                    sCreditReasonDescription = _typConnection.prmParameters.GetParamID("SALES_CREDIT_REASON", SearchParam_Types.ID, _typSalesOrder.CreditReasonID, SearchParam_SortByTypes.Description)
                     stb.Replace("%CreditReasonText%", Web.HttpUtility.HtmlEncode(_sCreditReason))
                     stb.Replace("%CreditReasonDesc%", Web.HttpUtility.HtmlEncode(sCreditReasonDescription))
                 Else
@@ -1015,12 +1015,12 @@ HasError:
             stb.Replace("%OrderDate%", Web.HttpUtility.HtmlEncode(_typConnection.mlpProcessor.FormatDate(_typInvoice.DateField3, "DATE_Short")))
             stb.Replace("%DelDate%", Web.HttpUtility.HtmlEncode(_typConnection.mlpProcessor.FormatDate(_typInvoice.DateField2, "DATE_Short")))
             stb.Replace("%DateWanted%", Web.HttpUtility.HtmlEncode(_typConnection.mlpProcessor.FormatDate(_dteDateWanted, "DATE_Short")))
-            oBinLoc.GetDetails(_typInvoice.NumField7, sPickTo, "", "", "", , _typConnection.chlHandler)
+            oBinLoc.GetDetails(_typInvoice.NumField7, sPickTo, "", "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
             stb.Replace("%PickTo%", Web.HttpUtility.HtmlEncode(sPickTo))
-            sSalesman = _typConnection.prmParameters.GetParamID("SALESMAN", SearchParam_Types.ID, _typInvoice.NumField2, SearchParam_SortByTypes.DescField1)
+            sSalesman = _typConnection.prmParameters.GetParamID("SALESMAN", SearchParam_Types.ID, _typInvoice.NumField2, SearchParam_SortByTypes.Description)
             stb.Replace("%SalesmanName%", Web.HttpUtility.HtmlEncode(sSalesman))
 
-            sCarrier = _typConnection.prmParameters.GetParamID("CARRIER", SearchParam_Types.ID, _typInvoice.NumField8, SearchParam_SortByTypes.CodeField1)
+            sCarrier = _typConnection.prmParameters.GetParamID("CARRIER", SearchParam_Types.ID, _typInvoice.NumField8, SearchParam_SortByTypes.Description)
             stb.Replace("%Carrier%", Web.HttpUtility.HtmlEncode(sCarrier))
             stb.Replace("%AccountCode%", Web.HttpUtility.HtmlEncode(_typInvoice.CustCode))
             stb.Replace("%Terms%", Web.HttpUtility.HtmlEncode(_sTerms))
@@ -1091,12 +1091,12 @@ HasError:
                 stb.Append(GetReportXML("DocumentFooter", iSectionHeight))
             End If
 
-            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsMessages) = DBConnector.TrueFalseErrorType.No_DBConnector_Error Then
+            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsMessages) = DBConnector.TrueFalseErrorType.False Then
                 stb.Replace("%InvMessage%", Web.HttpUtility.HtmlEncode(_dtsMessages.Tables(0).Rows(0)("TextField4").ToString))
             Else
                 stb.Replace("%InvMessage%", "")
             End If
-            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsGenericMessages) = DBConnector.TrueFalseErrorType.No_DBConnector_Error Then
+            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsGenericMessages) = DBConnector.TrueFalseErrorType.False Then
                 stb.Replace("%GenericLineMessage%", Web.HttpUtility.HtmlEncode(_dtsGenericMessages.Tables(0).Rows(0)("TextField4").ToString))
             Else
                 stb.Replace("%GenericLineMessage%", "")
@@ -1117,7 +1117,7 @@ HasError:
             stb.Replace("%AccountCode%", Web.HttpUtility.HtmlEncode(_typInvoice.CustCode))
             dteAccountPaymentDueDate = clsDocumentAgeing.GetDueDate(_typInvoice.CustID, _typInvoice.DateField1, _typConnection)
             stb.Replace("%PaymentDue%", Web.HttpUtility.HtmlEncode(_typConnection.mlpProcessor.FormatDate(dteAccountPaymentDueDate, "DATE_Short")))
-            sSalesman = _typConnection.prmParameters.GetParamID("SALESMAN", SearchParam_Types.ID, _typInvoice.NumField2, SearchParam_SortByTypes.DescField1)
+            sSalesman = _typConnection.prmParameters.GetParamID("SALESMAN", SearchParam_Types.ID, _typInvoice.NumField2, SearchParam_SortByTypes.Description)
             stb.Replace("%SalesmanName%", Web.HttpUtility.HtmlEncode(sSalesman))
 
             stb.Replace("%InvoiceNo%", Web.HttpUtility.HtmlEncode(_typInvoice.InvoiceNo))
@@ -1135,7 +1135,7 @@ HasError:
             stb.Replace("%BankAccountBSB%", Web.HttpUtility.HtmlEncode(_typBankAccount.BSBNo))
 
             'ageing
-            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsAgeings) = DBConnector.TrueFalseErrorType.No_DBConnector_Error Then
+            If _typConnection.dbcConnector.DatasetIsEmpty(_dtsAgeings) = DBConnector.TrueFalseErrorType.False Then
                 decAgeingTotalOut = _dtsAgeings.Tables(0).Rows(0)("Balance")
             End If
 
@@ -1218,7 +1218,7 @@ HasError:
 
             ' The filter runs again on every page. Running it twice gives the same result, and
             ' _iLineCounter indexes the filtered array, so the next page resumes at the same line.
-            If CLng(Val(_typDefaultValueVar_SO.GetValue("PRINT_ZERO_QTY_LINES", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(_typConnection, YesNoType.No, ManageParameters.ReturnTypes.CodeField3) Then
+            If CLng(Val(_typDefaultValueVar_SO.GetValue("PRINT_ZERO_QTY_LINES", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(_typConnection, YesNoType.No, ManageParameters.ReturnTypes.ID) Then
                 bPrintZeroQtyLines = False
                 _typInvoice.InvoiceLines = _typInvoice.InvoiceLines.Where(Function(value) value.NumField4 <> 0).ToArray
                 _typSalesOrder.SalesOrderLines = _typSalesOrder.SalesOrderLines.Where(Function(value) value.QtyShipped <> 0).ToArray
@@ -1310,7 +1310,7 @@ HasError:
                                 End If
 
                                 lTaxID = .NumField8
-                                decTax = CDec(_typConnection.prmParameters.GetParamID("TAX", SearchParam_Types.ID, lTaxID, SearchParam_SortByTypes.CodeField2))
+                                decTax = CDec(_typConnection.prmParameters.GetParamID("TAX", SearchParam_Types.ID, lTaxID, SearchParam_SortByTypes.ID))
 
                                 lProductID = _typInvoice.InvoiceLines(_iLineCounter).NumField9
                                 oProduct = clsProduct.GetProduct(_typConnection, lProductID)
@@ -1871,7 +1871,7 @@ Skip:  'here we skipped once the page has exceeded the word wrapping length
                 dtsCustomerProduct = .GetDataSet(sSQL)
                 eDBreturn = .DatasetIsEmpty(dtsCustomerProduct)
                 Select Case eDBreturn
-                    Case DBConnector.TrueFalseErrorType.No_DBConnector_Error
+                    Case DBConnector.TrueFalseErrorType.False
                         dtaCustomerProduct = dtsCustomerProduct.Tables(0)
                         For i = 0 To dtaCustomerProduct.Rows.Count - 1
                             oCP = New cls_WMS_CustomerProduct
@@ -1880,7 +1880,7 @@ Skip:  'here we skipped once the page has exceeded the word wrapping length
                             oCP.ProductDescription = dtaCustomerProduct.Rows(i)("ProductDescription").ToString
                             _hstCustProdDesc(oCP.ProductID) = oCP
                         Next
-                    Case DBConnector.TrueFalseErrorType.Shared_Error
+                    Case DBConnector.TrueFalseErrorType.Error
                         _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                         Exit Function
                 End Select
@@ -1923,7 +1923,7 @@ Skip:  'here we skipped once the page has exceeded the word wrapping length
             dts = _typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dts)
-                Case DBConnector.TrueFalseErrorType.Shared_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Sub
                 Case Else

@@ -197,11 +197,11 @@ Public Class clsSalesOrderProFormaInvoice
             ' With no destination, the destination code stays empty.
             If _typSalesOrder.DestinationID > 0 Then
                 Dim clsSenderReceiver As New clsSenderReceiver
-                clsSenderReceiver.GetDetails(_typSalesOrder.DestinationID, _sDestCode, "", , , , typConnection.chlHandler)
+                clsSenderReceiver.GetDetails(_typSalesOrder.DestinationID, _sDestCode, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             End If
 
             clsWarehouse = New clsWarehouse
-            clsWarehouse.GetDetails(_typSalesOrder.WarehouseID, _typWarehouse.Code, _typWarehouse.Description, , , , typConnection.chlHandler)
+            clsWarehouse.GetDetails(_typSalesOrder.WarehouseID, _typWarehouse.Code, _typWarehouse.Description, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
 
             _typSalesOrderDefaults = New clsDefaultValueVar(typConnection, "SALES_ORDER")
@@ -213,8 +213,8 @@ Public Class clsSalesOrderProFormaInvoice
             _typCompanyInfo = clsCompanyInfo.GetCompanyInfo(typConnection)
 
             'Get the trading terms text
-            _sTerms = typConnection.prmParameters.GetParamID("TRADING_TERMS", ManageParameters.SearchParam_Types.IDCode, _typSalesOrder.Customer.TermsID, ManageParameters.SearchParam_SortByTypes.SortByCode)
-            _sTermsDesc = typConnection.prmParameters.GetParamID("TRADING_TERMS", ManageParameters.SearchParam_Types.IDCode, _typSalesOrder.Customer.TermsID, ManageParameters.SearchParam_SortByTypes.SortByDescription)
+            _sTerms = typConnection.prmParameters.GetParamID("TRADING_TERMS", ManageParameters.SearchParam_Types.ID, _typSalesOrder.Customer.TermsID, ManageParameters.SearchParam_SortByTypes.Code)
+            _sTermsDesc = typConnection.prmParameters.GetParamID("TRADING_TERMS", ManageParameters.SearchParam_Types.ID, _typSalesOrder.Customer.TermsID, ManageParameters.SearchParam_SortByTypes.Description)
 
             'load the order print format and order general messages.
             If _hstCustOrderFormats Is Nothing Or Not _lLastLanguageID = sysInfo.CurrentLanguageID Then
@@ -226,17 +226,17 @@ Public Class clsSalesOrderProFormaInvoice
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End If
 
-                _sReprint = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.IDDescription, "Reprint", ManageParameters.SearchParam_SortByTypes.SortByDescription)
-                _sTaxInvoice = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.IDDescription, "TAX INVOICE", ManageParameters.SearchParam_SortByTypes.SortByDescription)
-                _sInvoiceNoLabel = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.IDDescription, "Invoice No", ManageParameters.SearchParam_SortByTypes.SortByDescription)
-                _sIntOrderNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.IDDescription, "Int. Order No", ManageParameters.SearchParam_SortByTypes.SortByDescription)
-                _sInvoiceRef = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.IDDescription, "Invoice Ref", ManageParameters.SearchParam_SortByTypes.SortByDescription)
+                _sReprint = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Reprint", ManageParameters.SearchParam_SortByTypes.Description)
+                _sTaxInvoice = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "TAX INVOICE", ManageParameters.SearchParam_SortByTypes.Description)
+                _sInvoiceNoLabel = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Invoice No", ManageParameters.SearchParam_SortByTypes.Description)
+                _sIntOrderNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Int. Order No", ManageParameters.SearchParam_SortByTypes.Description)
+                _sInvoiceRef = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Invoice Ref", ManageParameters.SearchParam_SortByTypes.Description)
             ElseIf clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", typConnection) Then
                 LoadPrintFormat(typConnection)
             End If
 
             ' This label is loaded for every instance, unlike the Shared labels above.
-            _sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.IDDescription, "(Cont.)", ManageParameters.SearchParam_SortByTypes.SortByDescription)
+            _sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "(Cont.)", ManageParameters.SearchParam_SortByTypes.Description)
 
 
             ' Pre-pay pro forma handling applies only to orders, never to quotes. It also requires
@@ -248,7 +248,7 @@ Public Class clsSalesOrderProFormaInvoice
 
                     If clsPreInvoice_SalesOrder.ReserveProFormaInvoiceNumber(typSalesOrder, typConnection) Then
                         Dim clsInvoiceHeader As New clsInvoiceHeader
-                        clsInvoiceHeader.GetDetails(typSalesOrder.ProFormaInvoiceID, _sInvoiceNo, "", , , , typConnection.chlHandler)
+                        clsInvoiceHeader.GetDetails(typSalesOrder.ProFormaInvoiceID, _sInvoiceNo, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
                     End If
                 Else
@@ -268,7 +268,7 @@ Public Class clsSalesOrderProFormaInvoice
 
                     ' Only receipts in the status held at index 0 of CASH_RECEIPT_STATUS are
                     ' counted.
-                    sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ManageParameters.ReturnTypes.IDValue)
+                    sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
 
                     dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
@@ -283,9 +283,9 @@ Public Class clsSalesOrderProFormaInvoice
                     End Select
 
                     If typSalesOrder.InvoiceID > 0 Then
-                        clsInvoiceHeader.GetDetails(typSalesOrder.InvoiceID, _sInvoiceNo, "", , , , typConnection.chlHandler)
+                        clsInvoiceHeader.GetDetails(typSalesOrder.InvoiceID, _sInvoiceNo, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                     Else
-                        clsInvoiceHeader.GetDetails(typSalesOrder.ProFormaInvoiceID, _sInvoiceNo, "", , , , typConnection.chlHandler)
+                        clsInvoiceHeader.GetDetails(typSalesOrder.ProFormaInvoiceID, _sInvoiceNo, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                     End If
 
                 End If
@@ -441,9 +441,9 @@ Public Class clsSalesOrderProFormaInvoice
                 _decPageHeight = iReportHeight
             End If
 
-            stbHeader.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.IDDescription, "Pro Forma Invoice", ManageParameters.SearchParam_SortByTypes.SortByDescription))
+            stbHeader.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Pro Forma Invoice", ManageParameters.SearchParam_SortByTypes.Description))
             If _bReprinted Then
-                stbHeader.Replace("%Reprint%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.IDDescription, "Reprint", ManageParameters.SearchParam_SortByTypes.SortByDescription))
+                stbHeader.Replace("%Reprint%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Reprint", ManageParameters.SearchParam_SortByTypes.Description))
 
             Else
                 stbHeader.Replace("%Reprint%", "")
@@ -456,9 +456,9 @@ Public Class clsSalesOrderProFormaInvoice
                 sDelAddress = .Address & vbNewLine & .Suburb & " " & ._StateCode & " " & .Postcode
             End With
             clsPickupDeliveryArea = New clsPickupDeliveryArea
-            clsPickupDeliveryArea.GetDetails(_typSalesOrder.DestinationAreaID, "", sPickupDeliveryAreaDescription, , , , typConnection.chlHandler)
+            clsPickupDeliveryArea.GetDetails(_typSalesOrder.DestinationAreaID, "", sPickupDeliveryAreaDescription, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             clsDeliveryRun = New clsDeliveryRun
-            clsDeliveryRun.GetDetails(_typSalesOrder.DeliveryRunID, sCarrierDesc, "", , , , typConnection.chlHandler)
+            clsDeliveryRun.GetDetails(_typSalesOrder.DeliveryRunID, sCarrierDesc, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
             ' Values are HTML-encoded because the templates are markup. A raw & or < in a name
             ' would break the page.
@@ -513,11 +513,11 @@ Public Class clsSalesOrderProFormaInvoice
             stbHeader.Replace("%DelRun%", HttpUtility.HtmlEncode(sCarrierDesc))
             stbHeader.Replace("%DelDate%", HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatDate(_typSalesOrder.DeliveryDate, "DATE_Short")))
             clsBinLocation = New clsBinLocation
-            clsBinLocation.GetDetails(_typSalesOrder.DispatchBinID, sDispBin, "", , , , typConnection.chlHandler)
+            clsBinLocation.GetDetails(_typSalesOrder.DispatchBinID, sDispBin, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             stbHeader.Replace("%PickTo%", HttpUtility.HtmlEncode(sDispBin))
-            sCarrierAddress = typConnection.prmParameters.GetParamID("CARRIER", ManageParameters.SearchParam_Types.IDCode, _typSalesOrder.CarrierID, ManageParameters.SearchParam_SortByTypes.SortByCode)
+            sCarrierAddress = typConnection.prmParameters.GetParamID("CARRIER", ManageParameters.SearchParam_Types.ID, _typSalesOrder.CarrierID, ManageParameters.SearchParam_SortByTypes.Code)
             stbHeader.Replace("%Carrier%", HttpUtility.HtmlEncode(sCarrierAddress))
-            sCarrierName = typConnection.prmParameters.GetParamID("CARRIER", ManageParameters.SearchParam_Types.IDCode, _typSalesOrder.CarrierID, ManageParameters.SearchParam_SortByTypes.SortByDescription)
+            sCarrierName = typConnection.prmParameters.GetParamID("CARRIER", ManageParameters.SearchParam_Types.ID, _typSalesOrder.CarrierID, ManageParameters.SearchParam_SortByTypes.Description)
             stbHeader.Replace("%CarrierName%", HttpUtility.HtmlEncode(sCarrierName))
             stbHeader.Replace("%ConsignRef%", HttpUtility.HtmlEncode(_typSalesOrder.ConsignmentReference))
             clsUser = New ICS_Security.clsUser

@@ -302,7 +302,7 @@ Public Class clsSalesOrder_Quote
 			' the new ID. If the row is not found, OrderNo keeps whatever it held before.
 			sSQL = "SELECT OrderNo FROM SalesOrder_Quote WHERE ID = " & typSalesOrder.ID
 			dsData = typConnection.dbcConnector.GetDataSet(sSQL)
-			If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.False_ Then
+			If typConnection.dbcConnector.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
 				typSalesOrder.OrderNo = dsData.Tables(0).Rows(0)("OrderNo").ToString
 			End If
 
@@ -385,9 +385,9 @@ Public Class clsSalesOrder_Quote
 			With typConnection
 				Dim dsData As DataSet = .dbcConnector.GetDataSet(sSQL)
 				Select Case .dbcConnector.DatasetIsEmpty(dsData)
-					Case TrueFalseErrorType.True_
+					Case TrueFalseErrorType.True
 						' No data
-					Case TrueFalseErrorType.False_
+					Case TrueFalseErrorType.False
 						If dsData.Tables(0).Rows(0).Item("SingleBinProduct") = YesNoType.Yes Then
 							typSalesOrder._WarehouseSingleBin = True
 						End If
@@ -396,7 +396,7 @@ Public Class clsSalesOrder_Quote
 							typSalesOrder._WarehouseInStocktake = True
 						End If
 
-					Case TrueFalseErrorType.Error_
+					Case TrueFalseErrorType.Error
 						.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 				End Select
 			End With
@@ -443,7 +443,7 @@ Public Class clsSalesOrder_Quote
 
 			fCheck = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 			Select Case fCheck
-				Case TrueFalseErrorType.False_
+				Case TrueFalseErrorType.False
 					drRow = dtsDataset.Tables(0).Rows(lRow)
 					' Columns read with CLng, CDbl, CDec, CStr or CType must not be NULL. DBNull
 					' makes the conversion throw, and the catch then returns a partly filled
@@ -541,7 +541,7 @@ Public Class clsSalesOrder_Quote
 					' may change before saving.
 					typData._OrigOperationalStatusID = CLng(drRow("OperationalStatusID"))
 
-				Case TrueFalseErrorType.Error_
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End Select
 
@@ -963,7 +963,7 @@ Public Class clsSalesOrder_Quote
 		Dim dsData As DataSet
 		Try
 
-			If eSearch <> eSearchField.eBy_Id_Only Then
+			If eSearch <> eSearchField.ID Then
 				' TOP 2 is enough to tell one match from several without reading every row. More
 				' than one row is treated as no match below.
 				sSQL &= " SELECT TOP 2 * FROM ("
@@ -979,16 +979,16 @@ Public Class clsSalesOrder_Quote
 
 			Select Case eSearch
 
-				Case eSearchField.eBy_Id_Only
+				Case eSearchField.ID
 					sSQL &= " WHERE [SalesOrder_Quote].[ID] = " & lID
 
 				Case Else
 					sSQL &= " ) As [SalesOrder_Quote] "
 					sSQL &= " WHERE "
 					Select Case eSearch
-						Case eSearchField.eBy_Code_Only
+						Case eSearchField.Code
 							sSQL &= " [OrderNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-						Case eSearchField.eBy_Description_Only
+						Case eSearchField.Description
 							' Nothing
 
 					End Select
@@ -997,14 +997,14 @@ Public Class clsSalesOrder_Quote
 
 			dsData = chlHandler.DatabaseObject.GetDataSet(sSQL)
 			Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dsData)
-				Case TrueFalseErrorType.Error_
+				Case TrueFalseErrorType.Error
 					chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
 					GetDetails = False
 
-				Case TrueFalseErrorType.True_
+				Case TrueFalseErrorType.True
 					GetDetails = False
 
-				Case TrueFalseErrorType.False_
+				Case TrueFalseErrorType.False
 					' An ambiguous code (two rows) returns False and leaves lID, sCode and
 					' sDescription unchanged.
 					If dsData.Tables(0).Rows.Count > 1 Then
@@ -1034,9 +1034,9 @@ Public Class clsSalesOrder_Quote
 			' The status IDs are looked up only on the first call. A zero cancelled status ID
 			' triggers the lookup again.
 			If _lCancelledOpStatusID = 0 Then
-				_lCancelledOpStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", SearchParam_Types.userentered, SalesOrderPhysicalStatusType.Cancelled, SearchParam_SortByTypes.ByValue)
-				_lCancelledFinStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.userentered, SalesOrderFinStatusType.Cancelled, SearchParam_SortByTypes.ByValue)
-				_lPricedFinStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.userentered, SalesOrderFinStatusType.Priced, SearchParam_SortByTypes.ByValue)
+				_lCancelledOpStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", SearchParam_Types.NumField1, SalesOrderPhysicalStatusType.Cancelled, SearchParam_SortByTypes.ID)
+				_lCancelledFinStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, SalesOrderFinStatusType.Cancelled, SearchParam_SortByTypes.ID)
+				_lPricedFinStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, SalesOrderFinStatusType.Priced, SearchParam_SortByTypes.ID)
 			End If
 
 			'Check that it is valid to set this sales order as status cancelled 

@@ -322,7 +322,7 @@ Public Class clsSalesOrder_Template
             ' the object and the caller the stored value.
             SQL = "SELECT OrderNo FROM SalesOrder_Template WHERE ID = " & typSalesOrder.ID
             dtsDataset = typConnection.dbcConnector.GetDataSet(SQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.False_value Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.False Then
                 typSalesOrder.OrderNo = dtsDataset.Tables(0).Rows(0).Item("OrderNo").ToString
             End If
 
@@ -423,12 +423,12 @@ Public Class clsSalesOrder_Template
             SQL = "SELECT SingleBinProduct,InStocktake FROM WMS_Warehouse WHERE ID = " & typSalesOrder.WarehouseID
             dtsDataSet = typConnection.dbcConnector.GetDataSet(SQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case DBConnector.TrueFalseErrorType.Error_Occured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Sub
                 ' No warehouse row: both flags stay False.
-                Case DBConnector.TrueFalseErrorType.True_value
-                Case DBConnector.TrueFalseErrorType.False_value
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     If dtsDataSet.Tables(0).Rows(0).Item("SingleBinProduct") = DBConnector.YesNoType.Yes Then
                         typSalesOrder._WarehouseSingleBin = True
                     End If
@@ -456,7 +456,7 @@ Public Class clsSalesOrder_Template
             If _typDefault Is Nothing Then _typDefault = New clsDefaultValueVar(typConnection, "SALES_ORDER")
             ' The fleet is loaded only when the SO_VEHICLE default equals the number the Yes
             ' parameter maps to. Otherwise the order's Fleet is left as it was.
-            If Not Val(_typDefault.GetValue("SO_VEHICLE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ParamNo) Then Exit Sub
+            If Not Val(_typDefault.GetValue("SO_VEHICLE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then Exit Sub
 
 
             '#############################################
@@ -485,9 +485,9 @@ Public Class clsSalesOrder_Template
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Error_Occured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.False_value
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow must fit an Int32 and exist in the table. An overflow or a missing row
                     ' is caught and leaves the object partly filled.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -1012,12 +1012,12 @@ Public Class clsSalesOrder_Template
             dtsDataset = chlHandler.DatabaseObject.GetDataSet(SQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Error_Occured
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.True_value
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.False_value
+                Case DBConnector.TrueFalseErrorType.False
                     ' More than one match counts as not found, so the caller never gets an
                     ' arbitrary record for an ambiguous code.
                     If dtsDataset.Tables(0).Rows.Count > 1 Then

@@ -9,7 +9,7 @@ Public Class clsSalesPriceFieldVar
         End Try
     End Sub
 
-    Public Shared Function GetValue(ByVal eStatus As DBStructure.eSalesPriceField, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.AValue) As String
+    Public Shared Function GetValue(ByVal eStatus As DBStructure.eSalesPriceField, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Value) As String
         GetValue = ""
         Try
             If _dtvView Is Nothing Then

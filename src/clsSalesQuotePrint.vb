@@ -310,7 +310,7 @@ Public Class clsSalesQuotePrint
             clsAddress.GetAddress(typConnection, _typSalesOrder.DestinationAddressID, _typDestAddress)
 
             _typDebtor = clsDebtor.GetDebtor(_typSalesOrder.CustomerID, typConnection, True, False)
-            _sTerms = typConnection.prmParameters.GetParamID("TRADING_TERMS", ManageParameters.SearchParam_Types.SEARCH_BY_ID, _typDebtor.TermsID, ManageParameters.SearchParam_SortByTypes.SORT_BY_ID)
+            _sTerms = typConnection.prmParameters.GetParamID("TRADING_TERMS", ManageParameters.SearchParam_Types.ID, _typDebtor.TermsID, ManageParameters.SearchParam_SortByTypes.Description)
 
             ' A year of 1 is the default Date value and means the delivery date is unset, so the
             ' despatch date is used instead.
@@ -346,13 +346,13 @@ Public Class clsSalesQuotePrint
                 End Select
 
                 ' Load Translations
-                _sReprint = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCH_BY_DESC1, "Reprint", ManageParameters.SearchParam_SortByTypes.SORT_BY_DESC1)
-                _sDocumentTitle = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCH_BY_DESC1, "Quotation", ManageParameters.SearchParam_SortByTypes.SORT_BY_DESC1)
-                _sCreditNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCH_BY_DESC1, "Credit No", ManageParameters.SearchParam_SortByTypes.SORT_BY_DESC1)
-                _sSalesQuote = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCH_BY_DESC1, "SALES_QUOTE", ManageParameters.SearchParam_SortByTypes.SORT_BY_DESC1)
-                _sIntOrderNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCH_BY_DESC1, "Int. Order No", ManageParameters.SearchParam_SortByTypes.SORT_BY_DESC1)
-                _sInvoiceRef = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCH_BY_DESC1, "Invoice Ref", ManageParameters.SearchParam_SortByTypes.SORT_BY_DESC1)
-                _sContinue = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCH_BY_DESC1, "(Cont.)", ManageParameters.SearchParam_SortByTypes.SORT_BY_DESC1)
+                _sReprint = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Reprint", ManageParameters.SearchParam_SortByTypes.Description)
+                _sDocumentTitle = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Quotation", ManageParameters.SearchParam_SortByTypes.Description)
+                _sCreditNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Credit No", ManageParameters.SearchParam_SortByTypes.Description)
+                _sSalesQuote = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "SALES_QUOTE", ManageParameters.SearchParam_SortByTypes.Description)
+                _sIntOrderNo = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Int. Order No", ManageParameters.SearchParam_SortByTypes.Description)
+                _sInvoiceRef = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Invoice Ref", ManageParameters.SearchParam_SortByTypes.Description)
+                _sContinue = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "(Cont.)", ManageParameters.SearchParam_SortByTypes.Description)
                 ' The tax cache is emptied along with the rest, so tax codes are fetched again
                 ' after a reload.
                 _hstTax = New Hashtable
@@ -365,7 +365,7 @@ Public Class clsSalesQuotePrint
             ' This is loaded once per process. A zero result is looked up again on the next
             ' construction.
             If _lCreditNoteTypeID = 0 Then
-                _lCreditNoteTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.SEARCH_BY_CODE, 2, ManageParameters.SearchParam_SortByTypes.SORT_BY_NUM1))
+                _lCreditNoteTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 2, ManageParameters.SearchParam_SortByTypes.ID))
             End If
 
         Catch excError As Exception
@@ -715,9 +715,9 @@ Public Class clsSalesQuotePrint
 
             ' Get the salesman for the customer
             sSalesman = typConnection.prmParameters.GetParamID("SALESMAN",
-                                                               ManageParameters.SearchParam_Types.SEARCH_BY_ID,
+                                                               ManageParameters.SearchParam_Types.ID,
                                                                _typSalesOrder.SalesmanID,
-                                                               ManageParameters.SearchParam_SortByTypes.SORT_BY_DESC1)
+                                                               ManageParameters.SearchParam_SortByTypes.Description)
             sPage.Replace("%SalesmanName%", HttpUtility.HtmlEncode(sSalesman))
             sPage.Replace("%CounterStaff%", HttpUtility.HtmlEncode(_typEmployee.Name))
 

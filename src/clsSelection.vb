@@ -14,7 +14,7 @@ Public Class clsSelectionHeader
       ' DatasetIsEmpty is tri-state: NotValid is reported, False means rows exist, and an empty
       ' result leaves the new header with ID 0.
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case DBConnector.TrueFalseErrorType.NotValid
+        Case DBConnector.TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
         Case DBConnector.TrueFalseErrorType.False

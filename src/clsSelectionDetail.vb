@@ -18,9 +18,9 @@ Public Class clsSelectionDetail
 			Dim returnCode As DBConnector.TrueFalseErrorType
 			returnCode = typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
 			Select Case returnCode
-				Case DBConnector.TrueFalseErrorType.Failed
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-				Case DBConnector.TrueFalseErrorType.Success
+				Case DBConnector.TrueFalseErrorType.False
 					With dtsDataSet.Tables(0).Rows(lRow)
 						' ID and numeric columns are read without a null check. A DBNull there
 						' raises an exception, which is caught below, and the fields read before
@@ -114,7 +114,7 @@ Public Class clsSelectionDetail
 			sSQL = sSQL & " WHERE SelectionHeaderID = " & typSelectionDetail.SelectionHeaderID
 			sSQL = sSQL & " AND ProgramsFieldName = " & typConnection.dbcConnector.Str2SQL(typSelectionDetail.ProgramsFieldName)
 			Dim dtsTemp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
-			If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = DBConnector.TrueFalseErrorType.Success Then
+			If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = DBConnector.TrueFalseErrorType.False Then
 				' If several rows match the pair, the first one returned is the one updated.
 				typSelectionDetail.ID = dtsTemp.Tables(0).Rows(0).Item(0)
 			Else

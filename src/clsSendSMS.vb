@@ -10,6 +10,14 @@ Imports ManageParameters
 Public Class clsSendSMS
     Private Shared _typConnection As clsConnectionVars
 
+    ''' <summary>
+    ''' Which leg of a consignment an SMS log is for; the number is the log's DocumentID_2.
+    ''' </summary>
+    Public Enum e_SMSOption
+        PickupSMS = 1
+        DeliverySMS = 2
+    End Enum
+
 
     Public Event SendingProcessCompleted(sender As Object, e As EventArgs)
     Public Sub ProcessSMSLog(typConnection As clsConnectionVars)

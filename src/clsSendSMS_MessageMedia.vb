@@ -63,7 +63,7 @@ Public Class clsSendSMS_MessageMedia
 
             dtMessageRows = InitialiseDataTable(typConnection)
             ' Every log in the batch is sent with the SMS setup of the first log.
-            ConnParam = GetClass(typConnection, "SMS_SETUP", lstSMSLog(0)._SMSSetupID)
+            ConnParam = clsParamVar.GetClass(typConnection, "SMS_SETUP", lstSMSLog(0)._SMSSetupID)
             sHost = ConnParam.TextField2
 
             If sHost.ToUpper.StartsWith("HTTPS") = True Then
@@ -153,17 +153,17 @@ Public Class clsSendSMS_MessageMedia
 
                 ' The header row receives status 3 whatever the outcome. Success or failure is
                 ' carried only by the line statuses below.
-                sUpdate = "UPDATE SMSLog SET LastUpdated = GetDate(), StatusID = " & GetID(typConnection, "EMAILLOG_STATUS", 3)
+                sUpdate = "UPDATE SMSLog SET LastUpdated = GetDate(), StatusID = " & clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", 3)
                 ' The statements are joined with newlines and run as a single batch by
                 ' ExecSQL.
                 sUpdate = sUpdate & " WHERE ID = " & SMSLog.ID & vbNewLine
                 For Each SMSResultes As cls_SMSLogLine In SMSLog.SMSLogLines
                     sUpdate = sUpdate & "UPDATE SMSLogLine SET LastUpdated = GetDate(), StatusID = "
                     If ReturnVal = True Then
-                        sUpdate = sUpdate & GetID(typConnection, "EMAILLOGDETAIL_STATUS", 1)
+                        sUpdate = sUpdate & clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 1)
                         sUpdate = sUpdate & ", ExternalMessageID = " & typConnection.dbcConnector.Str2SQL(SMSResultes.ExternalMessageID)
                     Else
-                        sUpdate = sUpdate & GetID(typConnection, "EMAILLOGDETAIL_STATUS", 5)
+                        sUpdate = sUpdate & clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 5)
                         sUpdate = sUpdate & ", ErrorMessage = " & typConnection.dbcConnector.Str2SQL(sErrMsg)
                     End If
                     sUpdate = sUpdate & " WHERE ID = " & SMSResultes.ID & vbNewLine
@@ -266,7 +266,7 @@ Public Class clsSendSMS_MessageMedia
         ' skipped.
         If Not (lngTypeID = 0 Or lngManifestID = 0 Or lngManifestLineID = 0) Then
 
-            Dim ExpType As EnumEmailAndExportType = GetEnum(typConnection, "EXPORT_MAILING_TYPE", lngTypeID)
+            Dim ExpType As EnumEmailAndExportType = clsParamVar.GetEnum(typConnection, "EXPORT_MAILING_TYPE", lngTypeID)
             Select Case ExpType
 
                 ' Started alerts use status 1 when sent and 0 when failed.
@@ -274,15 +274,15 @@ Public Class clsSendSMS_MessageMedia
                     Dim lngStatusID As Long
 
                     If bSent Then
-                        lngStatusID = GetID(typConnection, "MANIFEST_SMS_STATUS", 1)
+                        lngStatusID = clsParamVar.GetID(typConnection, "MANIFEST_SMS_STATUS", 1)
                     Else
-                        lngStatusID = GetID(typConnection, "MANIFEST_SMS_STATUS", 0)
+                        lngStatusID = clsParamVar.GetID(typConnection, "MANIFEST_SMS_STATUS", 0)
                     End If
 
                     Try
                         Dim strSQL As String = ""
                         strSQL = "EXEC dbo.UpdateManifestLineSMSStatus " & lngManifestID & ", " & lngManifestLineID & ", " & lngStatusID
-                        If Not CompleteTransaction(typConnection, strSQL) Then
+                        If Not clsCommonFunctions.CompleteTransaction(typConnection, strSQL) Then
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         End If
                     Catch ex As Exception
@@ -294,15 +294,15 @@ Public Class clsSendSMS_MessageMedia
                     Dim lngStatusID As Long
 
                     If bSent Then
-                        lngStatusID = GetID(typConnection, "MANIFEST_SMS_STATUS", 2)
+                        lngStatusID = clsParamVar.GetID(typConnection, "MANIFEST_SMS_STATUS", 2)
                     Else
-                        lngStatusID = GetID(typConnection, "MANIFEST_SMS_STATUS", 3)
+                        lngStatusID = clsParamVar.GetID(typConnection, "MANIFEST_SMS_STATUS", 3)
                     End If
 
                     Try
                         Dim strSQL As String = ""
                         strSQL = "EXEC dbo.UpdateManifestLineSMSStatus " & lngManifestID & ", " & lngManifestLineID & ", " & lngStatusID
-                        If Not CompleteTransaction(typConnection, strSQL) Then
+                        If Not clsCommonFunctions.CompleteTransaction(typConnection, strSQL) Then
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         End If
                     Catch ex As Exception
@@ -323,7 +323,7 @@ Public Class clsSendSMS_MessageMedia
 
         Try
             'Sends an email to intereste party if an error occurs
-            Dim sUserEmailAddress As String = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.ParameterName, "SMS_ERROR_EMAIL").TextField1
+            Dim sUserEmailAddress As String = typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.Code, "SMS_ERROR_EMAIL").TextField1
             Dim sProfileName As String = ""
             Dim sRecipients As String = sUserEmailAddress
             Dim sCCRecipients As String = ""
@@ -339,8 +339,8 @@ Public Class clsSendSMS_MessageMedia
             End If
 
             'do sendmail without attachement
-            lngEmailSetup = Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", SearchParam_Types.ParameterDescription, Notification_Advice_Type.SMSDeliveryFailure, SearchParam_SortByTypes.ID))
-            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.InternalID, lngEmailSetup)
+            lngEmailSetup = Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", SearchParam_Types.NumField1, Notification_Advice_Type.SMSDeliveryFailure, SearchParam_SortByTypes.ID))
+            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lngEmailSetup)
                 sProfileName = .Description
                 sSMTP_Server = .TextField1
             End With

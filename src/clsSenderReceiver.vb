@@ -382,13 +382,13 @@ Public Class clsSenderReceiver
             'check that the incoming dataset contains a record
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 
-                Case TrueFalseErrorType.NoData
+                Case TrueFalseErrorType.True
                     'Return blank object. (This is for if the record has previously been deleted)
 
-                Case TrueFalseErrorType.ErrorInQuery
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.DataExists
+                Case TrueFalseErrorType.False
                     'Normal process.
 
                     Dim drwCurrent As DataRow = dstDataset.Tables(0).Rows(0)
@@ -536,14 +536,14 @@ Public Class clsSenderReceiver
             'Check if the record is empty.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstTemp)
 
-                Case TrueFalseErrorType.ErrorInQuery
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     ' A query error or an exception reports True, so the caller treats the
                     ' code as taken and does not save.
                     Return True         'Prevents updating.
-                Case TrueFalseErrorType.NoData
+                Case TrueFalseErrorType.True
                     Return bReturn
-                Case TrueFalseErrorType.DataExists
+                Case TrueFalseErrorType.False
                     'A record exists.
                     lExistID = CLng(dstTemp.Tables(0).Rows(0).Item("ID"))
                     Return True
@@ -696,7 +696,7 @@ Public Class clsSenderReceiver
                 Dim dstTemp As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstTemp)
 
-                    Case TrueFalseErrorType.ErrorInQuery
+                    Case TrueFalseErrorType.Error
                         bReturn = False
 
                     ' Any result other than a query error is read as holding the new ID row.
@@ -855,13 +855,13 @@ Public Class clsSenderReceiver
             'check that the incoming dataset contains a record
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 
-                Case TrueFalseErrorType.ErrorInQuery
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.NoData
+                Case TrueFalseErrorType.True
                     'Return blank object. (This is for if the record has previously been deleted)
 
-                Case TrueFalseErrorType.DataExists
+                Case TrueFalseErrorType.False
                     'Normal process.
 
                     returnObj = clsSenderReceiver.Populate_SenderReceiver(dstDataset, typConnection)
@@ -950,13 +950,13 @@ Public Class clsSenderReceiver
                 ' Closes the derived table opened by the TOP 2 select. Only active records are
                 ' offered by Code or Name. An ID lookup applies no Active filter, so inactive
                 ' records still resolve by ID.
-                sSQL += " WHERE [SenderReceiver].[Active] = " & YesNoType.YesValue & " ) As [SenderReceiver] "
+                sSQL += " WHERE [SenderReceiver].[Active] = " & YesNoType.Yes & " ) As [SenderReceiver] "
                 sSQL += " WHERE "
 
                 Select Case eSearch
                     Case AdvancedTextBox.eSearchField.Code
                         sSQL += " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case AdvancedTextBox.eSearchField.Name
+                    Case AdvancedTextBox.eSearchField.Description
                         ' A Name search matches on sDescription, not sCode.
                         sSQL += " [Name] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
@@ -980,12 +980,12 @@ Public Class clsSenderReceiver
 
             'Test the results
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstData)
-                Case DBConnector.TrueFalseErrorType.ErrorInQuery
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.NoData
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.DataExists
+                Case DBConnector.TrueFalseErrorType.False
                     If dstData.Tables(0).Rows.Count > 1 Then
                         'too many rows
                         Return False
@@ -1033,14 +1033,14 @@ Public Class clsSenderReceiver
                 sOrderBy &= " ORDER BY CreditorDefault Desc "
             End If
 
-            sSearch &= " AND Active = " & YesNoType.YesValue
+            sSearch &= " AND Active = " & YesNoType.Yes
 
             If lExceptID > 0 Then
                 sSearch &= " AND ID <> " & lExceptID
                 If bDebtor Then
-                    sSearch &= " AND DebtorDefault = " & YesNoType.YesValue
+                    sSearch &= " AND DebtorDefault = " & YesNoType.Yes
                 Else
-                    sSearch &= " AND CreditorDefault = " & YesNoType.YesValue
+                    sSearch &= " AND CreditorDefault = " & YesNoType.Yes
                 End If
             End If
 
@@ -1059,14 +1059,14 @@ Public Class clsSenderReceiver
 
                 Select Case .DatasetIsEmpty(dstTemp)
 
-                    Case TrueFalseErrorType.ErrorInQuery
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, .GetErrorException(), MsgBoxStyle.Critical)
 
-                    Case TrueFalseErrorType.DataExists
+                    Case TrueFalseErrorType.False
 
                         With dstTemp.Tables(0)
                             'default by checking the default flag.
-                            If (bDebtor And .Rows.Item(0)("DebtorDefault") = YesNoType.YesValue) Or (Not bDebtor And .Rows.Item(0)("CreditorDefault") = YesNoType.YesValue) Then
+                            If (bDebtor And .Rows.Item(0)("DebtorDefault") = YesNoType.Yes) Or (Not bDebtor And .Rows.Item(0)("CreditorDefault") = YesNoType.Yes) Then
                                 lReturn = .Rows.Item(0)("ID")
                             ElseIf .Rows.Count < 2 Then
                                 'only one account, default it.
@@ -1166,7 +1166,7 @@ Public Class clsSenderReceiver
     End Function
 
     ''' <summary>
-    ''' toActive True sets Active to YesNoType.YesValue. False sets it to YesNoType.NoValue.
+    ''' toActive True sets Active to YesNoType.Yes. False sets it to YesNoType.No.
     ''' </summary>
     Public Shared Function SetActive(ByVal lSenderReceiverID As Long, ByVal toActive As Boolean, ByVal typConnection As clsConnectionVars) As Boolean
 
@@ -1174,8 +1174,8 @@ Public Class clsSenderReceiver
 
         Try
 
-            Dim iActive As Integer = YesNoType.YesValue
-            If toActive = False Then iActive = YesNoType.NoValue
+            Dim iActive As Integer = YesNoType.Yes
+            If toActive = False Then iActive = YesNoType.No
 
             Dim sSQL As String = ""
             ' IDs of 0 or below return False without touching the database.

@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports CentralHandlerLibrary
 ''' <summary>
 ''' Data access for the links between a sender/receiver and its depots and pickup/delivery areas.
@@ -27,7 +27,7 @@ Public Class clsSenderReceiverDepot
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.Not_Empty
+                Case TrueFalseErrorType.False
 
                     dtrDatarow = dtsDataset.Tables(0).Rows(lRow)
 
@@ -44,10 +44,10 @@ Public Class clsSenderReceiverDepot
 
                     dtrDatarow = Nothing
 
-                Case TrueFalseErrorType.Is_Empty
+                Case TrueFalseErrorType.True
                     ' No Rows found 
 
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     ' A data set in error is reported with the connector's stored exception,
                     ' because no .NET exception was raised here.
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name _
@@ -534,7 +534,7 @@ Public Class clsSenderReceiverDepot
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSenderReceiverDepot)
 
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name _
                                                        , typConnection.dbcConnector.GetErrorException _
                                                        , MsgBoxStyle.Critical)
@@ -582,7 +582,7 @@ Public Class clsSenderReceiverDepot
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSenderReceiverDepots)
 
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name _
                                                        , typConnection.dbcConnector.GetErrorException _
                                                        , MsgBoxStyle.Critical)

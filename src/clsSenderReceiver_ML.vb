@@ -183,12 +183,12 @@ Public Class clsSenderReceiver_ML
             ' A failed query is reported and counted as no row, so Update_SenderReceiver_ML goes
             ' on to build an insert.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataSet)
-                Case dbReturnType.Failed
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case dbReturnType.Successful
+                Case TrueFalseErrorType.False
                     Return True
-                Case dbReturnType.NoRecord
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 

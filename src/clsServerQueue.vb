@@ -402,7 +402,7 @@ Public Class clsServerQueue
                     ' Only a full pick checks the status, so a part pick can be re-run on an order
                     ' that is already part-picked. OperationalStatusID is mapped to the enum
                     ' through parameters before comparing.
-                    Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CLng(rowOrder.Item("OperationalStatusID")), ReturnTypes.Enum, False)
+                    Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CLng(rowOrder.Item("OperationalStatusID")), ReturnTypes.NumField1, False)
                         Case eCustomerOrderPhysicalStatus.Despatched, eCustomerOrderPhysicalStatus.Dispatched, eCustomerOrderPhysicalStatus.Delivered, eCustomerOrderPhysicalStatus.PickComplete
                             'throw error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception("Unable pick Customer Order ID " & lOrderID & " as it has already been picked"), MsgBoxStyle.Critical)
@@ -625,7 +625,7 @@ Public Class clsServerQueue
             ' leaving out bin -99. Example: two detail rows on the same batch bin shipping 3 and 2
             ' add 5 to its ReservedQty.
             If typServerQueue.ActionEnum = eCustomerOrderStockAction.PartPickCustOrder Then
-                sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.Enum, False))
+                sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.NumField1, False))
                 sSQL.AppendLine(", AssignedToID = 0 ")
                 sSQL.AppendLine(", LastUpdated = getdate() ")
                 sSQL.AppendLine(" WHERE ID = " & lOrderID)
@@ -678,7 +678,7 @@ Public Class clsServerQueue
                 'update commitments 
                 sSQL.AppendLine(" EXEC dbo.UpdateCustOrdCommitments " & lOrderID)
                 If typServerQueue.ActionEnum = eCustomerOrderStockAction.PickCustOrder Then
-                    sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.Enum, False))
+                    sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.NumField1, False))
                     sSQL.AppendLine(", LastUpdated = GETDATE() ")
                     sSQL.AppendLine(" WHERE ID = " & lOrderID)
                 End If
@@ -1119,11 +1119,11 @@ Public Class clsServerQueue
     Private Shared Function GetSQL_FindStockForSwap(rowBatchDetail As DataRow, rowOrder As DataRow, lUserID As Long, typConnection As clsConnectionVars, dtvOrderLines As DataView, Optional lBinLocationID As Long = 0, Optional lExceptID As Long = 0) As System.Text.StringBuilder
         Dim sSQL As New System.Text.StringBuilder
         Try
-            Dim lPickActivityEnumCustOrd As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.Enum, False)
-            Dim lDespatchActivityEnumCustOrd As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.Enum, False)
+            Dim lPickActivityEnumCustOrd As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.NumField1, False)
+            Dim lDespatchActivityEnumCustOrd As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.NumField1, False)
 
-            Dim lOrigBinLocationType As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", eBinLocationType.OriginalType, ReturnTypes.Enum, False)
-            Dim lNormalBinLocationType As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", eBinLocationType.NormalType, ReturnTypes.Enum, False)
+            Dim lOrigBinLocationType As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", eBinLocationType.OriginalType, ReturnTypes.NumField1, False)
+            Dim lNormalBinLocationType As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", eBinLocationType.NormalType, ReturnTypes.NumField1, False)
 
             sSQL.AppendLine("SELECT TOP 1 WMS_ProdWHBatchBin.* FROM WMS_ProdWHBatchBin")
             sSQL.AppendLine("INNER JOIN WMS_BinLocation ON WMS_BinLocation.ID = WMS_ProdWHBatchBin.BinLocationID ")
@@ -1264,9 +1264,9 @@ Public Class clsServerQueue
 
             ' Orders that need delivery go to Delivered; all others go to Dispatched.
             If typOrder.DeliveryRequired = YesNoType.Yes Then
-                typOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Delivered, ReturnTypes.Enum, False)
+                typOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Delivered, ReturnTypes.NumField1, False)
             Else
-                typOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Dispatched, ReturnTypes.Enum, False)
+                typOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Dispatched, ReturnTypes.NumField1, False)
             End If
 
             For Each typCustomerOrderLine As cls_CustomerOrderLine In typOrder.CustomerOrderLines
@@ -1380,7 +1380,7 @@ Public Class clsServerQueue
             If bReceiptAll = False Then
                 Dim dtsStockOrder As DataSet = typConnection.dbcConnector.GetDataSet("SELECT StatusID FROM StockOrder WHERE ID = " & lOrderID)
                 If typConnection.dbcConnector.DatasetIsEmpty(dtsStockOrder) = TrueFalseErrorType.False Then
-                    If dtsStockOrder.Tables(0).Rows(0)("StatusID") = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.ReceiptedInternally, ReturnTypes.Enum, False) Then
+                    If dtsStockOrder.Tables(0).Rows(0)("StatusID") = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.ReceiptedInternally, ReturnTypes.NumField1, False) Then
 
                         'Everything has already been saved, so we do not need to re-process this. 
                         Return True
@@ -1493,7 +1493,7 @@ Public Class clsServerQueue
             If bSuccess = True And bReceiptAll = True Then
                 ' Sets the status back to Created and releases the order (AssignedToID 0). Returns
                 ' are not re-applied.
-                sSQL.Append("UPDATE StockOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.Created, ReturnTypes.Enum, False))
+                sSQL.Append("UPDATE StockOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.Created, ReturnTypes.NumField1, False))
                 sSQL.AppendLine(", LastUpdated = GetDate(), AssignedToID = 0 ")
                 sSQL.AppendLine("WHERE ID = " & lOrderID)
 
@@ -1518,7 +1518,7 @@ Public Class clsServerQueue
 
                     'sort the  order header update and do it here
                     If bSuccess Then
-                        sSQL.Append("UPDATE StockOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.ReceiptedInternally, ReturnTypes.Enum, False))
+                        sSQL.Append("UPDATE StockOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.ReceiptedInternally, ReturnTypes.NumField1, False))
                         sSQL.AppendLine(", LastUpdated = GetDate(), ReceiptedByID = " & typServerQueue.UserID & ", AllItemsScanned = 0 ")
 
                         ' ReceiptDate becomes now unless STOCK_REQUIRES_RELEASE is Yes and the
@@ -1667,7 +1667,7 @@ Public Class clsServerQueue
                 ' A slip not in Picking or PartPickComplete, or one assigned to another user,
                 ' returns True. ProcessEntry then deletes the queue entry with no retry, and the
                 ' staged bulk-pick rows stay.
-                Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CLng(.Item("StatusID")), ReturnTypes.Enum, False)
+                Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CLng(.Item("StatusID")), ReturnTypes.NumField1, False)
                     Case eCustomerOrderPhysicalStatus.Picking, eCustomerOrderPhysicalStatus.PartPickComplete
                         If .Item("AssignedToID") <> typServerQueue.UserID Then
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception("Unable to pick order no " & .Item("SlipNumber") & "as it has been assigned to another user."), MsgBoxStyle.Critical)
@@ -1686,19 +1686,19 @@ Public Class clsServerQueue
             sSQL.AppendLine(" DELETE CustomerOrderBatchDetail FROM CustomerOrderBatchDetail ")
             sSQL.AppendLine(" INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderBatchDetail.CustomerOrderID ")
             sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID & " AND QtyShipped <> 0 ")
-            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.Enum, False))
+            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
             sSQL.AppendLine(" AND CustomerOrderBatchDetail.QtyOrdered = 0 ")
             sSQL.AppendLine("UPDATE CustomerOrderBatchDetail SET QtyShipped = 0, SOHQtyShipped = 0, ProdWHBatchBinID = 0")
             sSQL.AppendLine(", QtyPicked = 0 ")
             sSQL.AppendLine(" FROM CustomerOrderBatchDetail ")
             sSQL.AppendLine(" INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderBatchDetail.CustomerOrderID ")
             sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID & " AND (QtyShipped <> 0 OR QtyPicked <> 0) ")
-            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.Enum, False))
+            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
 
             sSQL.AppendLine(" DELETE CustomerOrderPackage FROM CustomerOrderPackage ")
             sSQL.AppendLine(" INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderPackage.CustomerOrderID ")
             sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID)
-            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.Enum, False))
+            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
 
             sSQL.AppendLine(" UPDATE CustomerOrderLine SET QtyShipped = 0, BackOrderQty = CASE WHEN CustomerOrder.AllowPartialBackorders = 0 THEN")
             sSQL.AppendLine(vbTab & "  0  ")
@@ -1708,7 +1708,7 @@ Public Class clsServerQueue
             sSQL.AppendLine(" FROM CustomerOrderLine ")
             sSQL.AppendLine(" INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID ")
             sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID)
-            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.Enum, False))
+            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
 
             If bSuccess Then bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL.ToString)
             sSQL.Clear()
@@ -1779,15 +1779,15 @@ Public Class clsServerQueue
             ' Part pick: the orders and the slip go to PartPickComplete and are released.
             ' SOHQtyShipped per batch bin is added back onto ReservedQty.
             If bSuccess And typServerQueue.ActionEnum = eCustomerOrderBulkPickStockAction.PartPickCustOrderBulk Then
-                sSQL.Append(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.Enum, False))
+                sSQL.Append(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.NumField1, False))
                 sSQL.Append(", AssignedToID = 0 ")
                 sSQL.Append(", LastUpdated = getdate() ")
                 sSQL.Append(" WHERE BulkPickSlipID = " & lBulkPickSlipID)
-                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.Enum, False))
+                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
                 bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL.ToString)
                 sSQL.Clear()
 
-                sSQL.Append(" UPDATE CustomerOrderBulkSlip SET StatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.Enum, False))
+                sSQL.Append(" UPDATE CustomerOrderBulkSlip SET StatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.NumField1, False))
                 sSQL.Append(", AssignedToID = 0 ")
                 sSQL.Append(", LastUpdated = getdate() ")
                 sSQL.AppendLine(" WHERE ID = " & lBulkPickSlipID)
@@ -1842,7 +1842,7 @@ Public Class clsServerQueue
                 sSQL.AppendLine("  FROM CustomerOrder")
                 sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID & ") AS Lines ON Lines.CustomerOrderID = CustomerOrder.ID")
                 sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID)
-                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.Enum, False))
+                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
 
 
                 If bSuccess Then bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL.ToString)
@@ -1878,9 +1878,9 @@ Public Class clsServerQueue
             If bSuccess And typServerQueue.ActionEnum = eCustomerOrderBulkPickStockAction.PickCustOrderBulk Then
 
 
-                sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.Enum, False))
+                sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.NumField1, False))
                 sSQL.AppendLine(" WHERE BulkPickSlipID = " & lBulkPickSlipID)
-                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.Enum, False))
+                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
                 bSuccess = typConnection.dbcConnector.ExecSQL(sSQL.ToString)
                 sSQL.Clear()
 
@@ -1992,7 +1992,7 @@ Public Class clsServerQueue
             SQL += " FROM CustomerOrder "
             SQL += " LEFT JOIN TMS_Consignment ON TMS_Consignment.ID = CustomerOrder.ConsignmentID "
             SQL += " WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickingSlipID
-            SQL += " AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typconnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.Enum, False)
+            SQL += " AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typconnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False)
             SQL += " ) AS Lines where ConsignmentID <> 0 "
             SQL += " Order By OrderPosition "
 
@@ -2301,7 +2301,7 @@ Public Class clsServerQueue
             Dim lCustomerOrderID As Long
             Dim typCustOrderLine As cls_CustomerOrderLine
 
-            Dim lReAllocateRecordLock As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", ProcessTypes.ReAllocateReservedStock, ReturnTypes.Enum, False)
+            Dim lReAllocateRecordLock As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", ProcessTypes.ReAllocateReservedStock, ReturnTypes.NumField1, False)
             For Each rowTopOrder As DataRow In dtsCustomerOrde.Tables(0).Rows
                 lCustomerOrderID = CLng(rowTopOrder.Item("ID"))
                 typCustomerOrder = clsCustomerOrder.GetCustomerOrder(lCustomerOrderID, typConnection, False)
@@ -2450,8 +2450,8 @@ Public Class clsServerQueue
                 If bSuccess Then lPurchaseOrderID = typConnection.dbcConnector.Identity
             End If
             Dim typPurchaseOrder As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrderDetails(lPurchaseOrderID, typConnection, True)
-            Dim lStatusReceipted As Long = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Receipted, ReturnTypes.Enum, False)
-            Dim lStatusCreated As Long = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Created, ReturnTypes.Enum, False)
+            Dim lStatusReceipted As Long = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Receipted, ReturnTypes.NumField1, False)
+            Dim lStatusCreated As Long = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Created, ReturnTypes.NumField1, False)
             ' A StatusID equal to Receipted sets bReceiptAll and clears _IsReceipt. Any other
             ' status is treated as a receipt.
             Dim bReceiptAll = rowPurchaseOrder.Item("StatusID") = lStatusReceipted

@@ -73,9 +73,9 @@ Public Class clsServiceCharge : Implements AdvancedTextBox.iGetDetails
 		Try
 
 			Dim eErrorType As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-			If eErrorType <> DBConnector.TrueFalseErrorType.Err_Value Then
+			If eErrorType <> DBConnector.TrueFalseErrorType.Error Then
 
-				If eErrorType = DBConnector.TrueFalseErrorType.False_Value Then
+				If eErrorType = DBConnector.TrueFalseErrorType.False Then
 
 					' Get the row in the DataSet - reference this way for readability
 					Dim dtrWMS_ServiceCharge As DataRow = dtsDataset.Tables(0).Rows(lRow)
@@ -250,7 +250,7 @@ Public Class clsServiceCharge : Implements AdvancedTextBox.iGetDetails
 				sSQL = "SELECT ServiceChargeNo FROM WMS_ServiceCharge WHERE ID = " & typWMS_ServiceCharge.ID
 				Dim typRS As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
-				If typConnection.dbcConnector.DatasetIsEmpty(typRS) = DBConnector.TrueFalseErrorType.False_Value Then
+				If typConnection.dbcConnector.DatasetIsEmpty(typRS) = DBConnector.TrueFalseErrorType.False Then
 					' Get first Row
 					Dim TypRow As DataRow = typRS.Tables(0).Rows(0)
 					sReturnValue = TypRow("ServiceChargeNo").ToString()
@@ -544,19 +544,19 @@ Public Class clsServiceCharge : Implements AdvancedTextBox.iGetDetails
 			sSQL &= " SELECT "
 			' Two rows are enough to tell a single match from several, and more than one match
 			' counts as a failed search.
-			If Not eSearch = AdvancedTextBox.eSearchField.KeyValue_Field Then sSQL &= " TOP 2 "
+			If Not eSearch = AdvancedTextBox.eSearchField.ID Then sSQL &= " TOP 2 "
 			sSQL &= "  [ID] "
 			sSQL &= ", [ServiceChargeNo] "
 			sSQL &= ", [PrincipalID] "
 			sSQL &= " FROM "
 			sSQL &= "   [WMS_ServiceCharge] "
-			If eSearch = AdvancedTextBox.eSearchField.KeyValue_Field Then
+			If eSearch = AdvancedTextBox.eSearchField.ID Then
 				' A key search matches exactly one ID, so it is not limited to two rows.
 				sSQL &= " WHERE [WMS_ServiceCharge].[ID] = " & lID
 			Else
 				sSQL &= " WHERE "
 				Select Case eSearch
-					Case AdvancedTextBox.eSearchField.Code_Field
+					Case AdvancedTextBox.eSearchField.Code
 						sSQL &= " [ServiceChargeNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 				End Select
 
@@ -575,7 +575,7 @@ Public Class clsServiceCharge : Implements AdvancedTextBox.iGetDetails
 			' Test that we have a valid record set
 			Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
 
-				Case DBConnector.TrueFalseErrorType.Err_Value
+				Case DBConnector.TrueFalseErrorType.Error
 
 					' Error Returned from sql command
 					chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, Microsoft.VisualBasic.MsgBoxStyle.Information)
@@ -583,12 +583,12 @@ Public Class clsServiceCharge : Implements AdvancedTextBox.iGetDetails
 					' Return search unsuccessful
 					Return False
 
-				Case DBConnector.TrueFalseErrorType.True_Value
+				Case DBConnector.TrueFalseErrorType.True
 
 					'Return serach unsuccessful
 					Return False
 
-				Case DBConnector.TrueFalseErrorType.False_Value
+				Case DBConnector.TrueFalseErrorType.False
 
 					'Determine whether only 1 row has been returned, -
 					'if more than one row returned, set search unsuccessful

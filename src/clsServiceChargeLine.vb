@@ -22,13 +22,13 @@ Public Class clsServiceChargeLine
             ' reported.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.TrueFalse_True_WithError
+                Case TrueFalseErrorType.Error
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                          typConnection.dbcConnector.GetErrorException, _
                                                          MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.TrueFalse_False
+                Case TrueFalseErrorType.False
 
                     ' lRow must be a valid row index. Fields are set in order, so a bad index or a
                     ' failed conversion leaves the returned line partly filled after the error is
@@ -410,7 +410,7 @@ Public Class clsServiceChargeLine
 
             ' Only an error returns Nothing. An empty result carries on and yields a zero-length
             ' line array.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.TrueFalse_True_WithError Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Return Nothing
             End If

@@ -500,7 +500,7 @@ Public Class clsShift
 
             ' select statement
             sSQL = ""
-            If eSearch <> eSearchField.eID Then
+            If eSearch <> eSearchField.ID Then
                 ' TOP 2 is enough to tell one match from several when searching by code or name.
                 sSQL &= " SELECT TOP 2 * FROM ("
             End If
@@ -511,15 +511,15 @@ Public Class clsShift
             sSQL &= "FROM [Shift] "
 
             ' where condition
-            If eSearch = eSearchField.eID Then
+            If eSearch = eSearchField.ID Then
                 sSQL &= " WHERE [Shift].[ID] = " & lID
             Else
                 sSQL &= " ) As [Shifts] "
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case eSearchField.eCode
+                    Case eSearchField.Code
                         sSQL &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.eDescription
+                    Case eSearchField.Description
                         sSQL &= " Name = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
             End If

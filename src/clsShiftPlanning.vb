@@ -195,10 +195,10 @@ Public Class clsShiftPlanning
             ' Only an error stops the load. An empty result clears the list and still returns
             ' True.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds) ' Returns "-1" if an error has occurred getting the dataset. 
-                Case DBConnector.TrueFalseErrorType.Err0rOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical) : Exit Function
-                Case DBConnector.TrueFalseErrorType.EmptyDataset
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                 Case Else
             End Select
 

@@ -73,7 +73,7 @@ Public Class clsStandingJNL
         Try
             Dim sSQL As String = ""
             Dim lBaseCurrencyID As Long = clsCompanyInfo.GetCompanyInfo(typConnection).OperCurrencyID
-            Dim sCURRENCY_TYPE As String = clsParamVar.GetValue(typConnection, "CURRENCY_TYPE", ReturnTypes.IDTypeCode, lBaseCurrencyID, ReturnTypes.ID, False, False)
+            Dim sCURRENCY_TYPE As String = clsParamVar.GetValue(typConnection, "CURRENCY_TYPE", ReturnTypes.ID, lBaseCurrencyID, ReturnTypes.ID, False, False)
 
             ' Get data from FMS_StandingJNLDetail table first
             sSQL = " SELECT " & vbCrLf

@@ -9,8 +9,8 @@ Public Class clsStandingJNLDetail
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.NotSet
-                Case DBConnector.TrueFalseErrorType.FALSE_
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     Dim objRow As DataRow
                     objRow = dtsDataset.Tables(0).Rows(lRow)
                     res.ID = objRow.Item("ID")
@@ -25,7 +25,7 @@ Public Class clsStandingJNLDetail
                     res.CurrencyID = objRow.Item("CurrencyID")
                     res.ExchangeRate = objRow.Item("ExchangeRate")
                     objRow = Nothing
-            Case DBConnector.TrueFalseErrorType.Error_
+            Case DBConnector.TrueFalseErrorType.Error
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
             
@@ -354,13 +354,13 @@ Public Class clsStandingJNLDetail
             Dim sdsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim i As Integer
             Select Case typConnection.dbcConnector.DatasetIsEmpty(sdsData)
-                Case DBConnector.TrueFalseErrorType.NotSet
-                Case DBConnector.TrueFalseErrorType.FALSE_
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     For i = 0 To sdsData.Tables(0).Rows.Count - 1
                         ReDim Preserve objRes(i)
                         objRes(i) = Populate_FMS_StandingJNLDetail(sdsData, typConnection, i)
                     Next
-            Case DBConnector.TrueFalseErrorType.Error_
+            Case DBConnector.TrueFalseErrorType.Error
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -380,7 +380,7 @@ Public Class clsStandingJNLDetail
         Try
             Dim sSQL As String = ""
             Dim lOperCurrencyID As Long = clsCompanyInfo.GetCompanyInfo(typConnection).OperCurrencyID
-            Dim sCurrencycode As String = clsParamVar.GetValue(typConnection, "CURRENCY_TYPE", ManageParameters.ReturnTypes._Integer, lOperCurrencyID, ManageParameters.ReturnTypes._Object, False, False)
+            Dim sCurrencycode As String = clsParamVar.GetValue(typConnection, "CURRENCY_TYPE", ManageParameters.ReturnTypes.ID, lOperCurrencyID, ManageParameters.ReturnTypes.Code, False, False)
 
             sSQL = " SELECT " & vbCrLf
             sSQL &= " JD.* " & vbCrLf

@@ -224,10 +224,10 @@ Public Class clsStandingJNLHeader
 
 			Select Case dbResult
 
-				Case DBConnector.TrueFalseErrorType.ErrorOccured
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-				Case DBConnector.TrueFalseErrorType.FalseResult
+				Case DBConnector.TrueFalseErrorType.False
 
 					row = dtsDataset.Tables(0).Rows(lRow)
 

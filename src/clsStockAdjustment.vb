@@ -223,7 +223,7 @@ Public Class clsStockAdjustment
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsSOH)
                 Case DBConnector.TrueFalseErrorType.False
                     Return gcmlFunction.GetValue(dtsSOH.Tables(0).Rows(0)("SOHQty").ToString, 6)
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
             End Select
@@ -454,7 +454,7 @@ Public Class clsStockAdjustment
                         'Add to list here
                         lstWMS_StockAdjustment.Add(typWMS_StockAdjustment)
                     Next
-                Case DBConnector.TrueFalseErrorType.ErrorState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

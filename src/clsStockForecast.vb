@@ -162,18 +162,18 @@ Public Class clsStockForecast
             ' Shared. PopulateResults and MonthlySalesActualVsForecast compare DocumentTypeDesc
             ' against them.
             If _sSalesOrder = "" Then
-                _sSalesOrder = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Sales Order", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sSalesForecast = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Sales Forecast", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sPurchaseOrder = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Purchase Order", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sPurchaseForecast = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Purchase Forecast", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sMFGJobComp = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Job Complete", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sMFGJobIssue = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Job Issue", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sBatchComp = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Batch Complete", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sBatchForecastComp = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Batch Forecast Complete", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sBatchIssue = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Batch Issue", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sBatchForecastIssue = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Batch Forecast Issue", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sInitial = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Initial Stock", ManageParameters.SearchParam_SortByTypes.vbaCode)
-                _sClosing = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.vbaEqual_Ex, "Closing Stock", ManageParameters.SearchParam_SortByTypes.vbaCode)
+                _sSalesOrder = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Sales Order", ManageParameters.SearchParam_SortByTypes.Description)
+                _sSalesForecast = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Sales Forecast", ManageParameters.SearchParam_SortByTypes.Description)
+                _sPurchaseOrder = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Purchase Order", ManageParameters.SearchParam_SortByTypes.Description)
+                _sPurchaseForecast = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Purchase Forecast", ManageParameters.SearchParam_SortByTypes.Description)
+                _sMFGJobComp = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Job Complete", ManageParameters.SearchParam_SortByTypes.Description)
+                _sMFGJobIssue = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Job Issue", ManageParameters.SearchParam_SortByTypes.Description)
+                _sBatchComp = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Batch Complete", ManageParameters.SearchParam_SortByTypes.Description)
+                _sBatchForecastComp = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Batch Forecast Complete", ManageParameters.SearchParam_SortByTypes.Description)
+                _sBatchIssue = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Batch Issue", ManageParameters.SearchParam_SortByTypes.Description)
+                _sBatchForecastIssue = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Batch Forecast Issue", ManageParameters.SearchParam_SortByTypes.Description)
+                _sInitial = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Initial Stock", ManageParameters.SearchParam_SortByTypes.Description)
+                _sClosing = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Closing Stock", ManageParameters.SearchParam_SortByTypes.Description)
             End If
 
             dtvResult = InitialiseDataView(typConnection)
@@ -207,10 +207,10 @@ Public Class clsStockForecast
             sSQL = GetSQLProductList(typConnection, lstProducts, lstComponents)
             dtsProducts = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsProducts)
-                Case DBConnector.TrueFalseErrorType.EmptySet
+                Case DBConnector.TrueFalseErrorType.True
                     If Not bSuppressErrors Then typConnection.chlHandler.MLMsg_Handler("clsStockForecast_1", VB.MsgBoxStyle.Exclamation)
                     Exit Try
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, VB.MsgBoxStyle.Critical)
                     Exit Try
             End Select
@@ -256,11 +256,11 @@ Public Class clsStockForecast
                     Exit For
                 End If
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsProiductForecast)
-                    Case DBConnector.TrueFalseErrorType.NoErrorOccurred
+                    Case DBConnector.TrueFalseErrorType.False
                         ' An empty forecast for a product adds no rows, but RecordProcessed is
                         ' still raised for it.
                         PopulateResults(dtvResult, dtsProducts.Tables(0).Rows(i), dtsProiductForecast, lWarehouseID, dteForecastFromDate, typConnection)
-                    Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, VB.MsgBoxStyle.Critical)
                         Exit For
                 End Select
@@ -589,7 +589,7 @@ Public Class clsStockForecast
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             ' Stock on hand is the first column of the first row. It is 0 when nothing is returned
             ' or an error occurs.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.NoErrorOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.False Then
                 decSOH = dtsData.Tables(0).Rows(0).Item(0)
             End If
 
@@ -927,7 +927,7 @@ Public Class clsStockForecast
             sSQL &= " WHERE PARAM.PARAM = 'FORECASTING_MFG' AND PARAM.CODE = 'MIN_JOB_RELEASE_DATE' "
 
             dtsMFGJobValue = typConnection.dbcConnector.GetDataSet(sSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsMFGJobValue) = DBConnector.TrueFalseErrorType.NoErrorOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsMFGJobValue) = DBConnector.TrueFalseErrorType.False Then
                 dteUpToDateMFG = CDate(dtsMFGJobValue.Tables(0).Rows(0)("DateField1"))
             Else
                 Return dteUpToDate
@@ -973,7 +973,7 @@ Public Class clsStockForecast
             dtsGrades = typConnection.prmParameters.GetParamDataset("GRADES_FOR_REPORTING", True, False)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsGrades)
 
-                Case DBConnector.TrueFalseErrorType.NoErrorOccurred
+                Case DBConnector.TrueFalseErrorType.False
                     For Each rowGrades As DataRow In dtsGrades.Tables(0).Rows
                         lstGrades.Add(rowGrades("NumField1"))
                     Next
@@ -1004,7 +1004,7 @@ Public Class clsStockForecast
             sSQL = " SELECT PurchaseOrderLine.ID, PurchaseOrderLine.PurchaseOrderID, PurchaseOrder.StatusID "
             sSQL &= " FROM PurchaseOrder "
             sSQL &= " INNER JOIN PurchaseOrderLine ON PurchaseOrderLine.PurchaseOrderID = PurchaseOrder.ID "
-            sSQL &= " WHERE PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 5, ManageParameters.ReturnTypes.vbDescription, False)
+            sSQL &= " WHERE PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", 5, ManageParameters.ReturnTypes.NumField1, False)
             'get all products (sku's) that are queued for the forecasting. use them to identify the orders that need to be deleted.
             sSQL &= " AND PurchaseOrderLine.ProductID IN("
             ' Needs at least one product row, which GetForecastData guarantees by checking for an
@@ -1022,10 +1022,10 @@ Public Class clsStockForecast
 
             dtsPurchOrder = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsPurchOrder)
-                Case DBConnector.TrueFalseErrorType.EmptySet
+                Case DBConnector.TrueFalseErrorType.True
                     ' Nothing to delete counts as success.
                     Return True
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, VB.MsgBoxStyle.Critical)
                     Return False
             End Select
@@ -1120,16 +1120,16 @@ Public Class clsStockForecast
                 Dim dtsHeader As DataSet
                 dtsHeader = typConnection.dbcConnector.GetDataSet(sSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsHeader)
-                    Case DBConnector.TrueFalseErrorType.NoErrorOccurred
+                    Case DBConnector.TrueFalseErrorType.False
                         lngBOMHeaderID = dtsHeader.Tables(0).Rows(0)("ID")
 
-                    Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         ' Nothing signals a database error, while a product with no BOM returns an
                         ' empty list. GetForecastData stops only on Nothing.
                         Return Nothing
 
-                    Case DBConnector.TrueFalseErrorType.EmptySet
+                    Case DBConnector.TrueFalseErrorType.True
                         If Not bSupressErrors Then typConnection.chlHandler.MLMsg_Handler("clsStockForecast_2", VB.MsgBoxStyle.Exclamation)
                         Exit Try
                 End Select
@@ -1505,7 +1505,7 @@ Public Class clsStockForecast
                     sSQL = sSQL & " OR (POL.ETADate >= " & typConnection.dbcConnector.Date2SQL(dteQry) & " and POL.ETADate <= " & typConnection.dbcConnector.Date2SQL(dteEndOfMonth) & ") ) "
 
                     dtsSales = typConnection.dbcConnector.GetDataSet(sSQL)
-                    If typConnection.dbcConnector.DatasetIsEmpty(dtsSales) = DBConnector.TrueFalseErrorType.NoErrorOccurred Then
+                    If typConnection.dbcConnector.DatasetIsEmpty(dtsSales) = DBConnector.TrueFalseErrorType.False Then
                         If Not IsDBNull(dtsSales.Tables(0).Rows(0).Item("Qty")) Then
                             decForecastSales = Val(dtsSales.Tables(0).Rows(0).Item("Qty"))
                         End If
@@ -1523,7 +1523,7 @@ Public Class clsStockForecast
                     sSQL = sSQL & " OR (POL.ETADate >= " & typConnection.dbcConnector.Date2SQL(dteQry) & " and POL.ETADate <= " & typConnection.dbcConnector.Date2SQL(dteEndOfMonth) & ") ) "
 
                     dtsSales = typConnection.dbcConnector.GetDataSet(sSQL)
-                    If typConnection.dbcConnector.DatasetIsEmpty(dtsSales) = DBConnector.TrueFalseErrorType.NoErrorOccurred Then
+                    If typConnection.dbcConnector.DatasetIsEmpty(dtsSales) = DBConnector.TrueFalseErrorType.False Then
                         If Not IsDBNull(dtsSales.Tables(0).Rows(0).Item("Qty")) Then
                             decActualSales = Val(dtsSales.Tables(0).Rows(0).Item("Qty"))
                         End If
@@ -1604,7 +1604,7 @@ Public Class clsStockForecast
             sSQL = sSQL & " OR (SOH.DespatchDate >= " & typConnection.dbcConnector.Date2SQL(dteDateFrom) & " and SOH.DespatchDate <= " & typConnection.dbcConnector.Date2SQL(dteDateTo) & ") ) "
 
             dtsPurchase = typConnection.dbcConnector.GetDataSet(sSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsPurchase) = DBConnector.TrueFalseErrorType.NoErrorOccurred Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsPurchase) = DBConnector.TrueFalseErrorType.False Then
                 If Not IsDBNull(dtsPurchase.Tables(0).Rows(0).Item("Qty")) Then
                     decSales = Val(dtsPurchase.Tables(0).Rows(0).Item("Qty"))
                 End If

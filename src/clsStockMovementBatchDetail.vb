@@ -512,7 +512,7 @@ Public Class clsStockMovementBatchDetail
             dstStockMovementBatches = typConnection.dbcConnector.GetDataSet(strSQL)
             dstResult = typConnection.dbcConnector.DatasetIsEmpty(dstStockMovementBatches)
 
-            If dstResult = TrueFalseErrorType.ErrorExists Then
+            If dstResult = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
 
@@ -691,7 +691,7 @@ Public Class clsStockMovementBatchDetail
 
             ' Status ID of the Transferred code. Saving with this status releases the reservation
             ' and posts the stock the same way a put-away does.
-            lStockMovementTransferStatus = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", StockMovementStatus.Transferred, ReturnTypes.CodeValue)
+            lStockMovementTransferStatus = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", StockMovementStatus.Transferred, ReturnTypes.NumField1)
 
             ' For an existing detail, the reservation already held is read from the database, not
             ' from the passed object. The difference below is therefore measured against what was
@@ -699,7 +699,7 @@ Public Class clsStockMovementBatchDetail
             If typStockMovementBatchDetail.ID > 0 Then
                 strSQLResult = "SELECT SOHQtyReserved, ToSOHQtyPutAway  FROM StockMovementBatchDetail Where ID = " & typStockMovementBatchDetail.ID
                 dstOldResults = typConnection.dbcConnector.GetDataSet(strSQLResult)
-                If typConnection.dbcConnector.DatasetIsEmpty(dstOldResults) = TrueFalseErrorType.NoErrorData Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dstOldResults) = TrueFalseErrorType.False Then
 
                     dcOldReservedQty = dstOldResults.Tables(0).Rows(0).Item("SOHQtyReserved")
 
@@ -861,12 +861,12 @@ Public Class clsStockMovementBatchDetail
             dstBinLocationID = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBinLocationID)
-                Case TrueFalseErrorType.ErrorExists
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.NoErrorNoData
+                Case TrueFalseErrorType.True
                     Exit Select
-                Case TrueFalseErrorType.NoErrorData
+                Case TrueFalseErrorType.False
                     lBinLocationID = dstBinLocationID.Tables(0).Rows(0).Item("BinLocationID")
             End Select
 
@@ -993,7 +993,7 @@ Public Class clsStockMovementBatchDetail
             dstResults = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstResults)
-                Case TrueFalseErrorType.NoErrorData
+                Case TrueFalseErrorType.False
                     If IsDBNull(dstResults.Tables(0).Rows(0).Item(0)) = False Then
                         dcTmpResult = dstResults.Tables(0).Rows(0).Item(0)
                     End If

@@ -354,7 +354,7 @@ Public Class clsStockMovementLine
             dtsData = typConnection.dbcConnector.GetDataSet(strSQL)
             ' Only an operation error leaves the view empty. An empty result still builds a view,
             ' and Populate returns a blank line for it.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) <> DBConnector.TrueFalseErrorType.OperationError Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsData) <> DBConnector.TrueFalseErrorType.Error Then
                 dtvView = New DataView(dtsData.Tables(0))
             End If
 
@@ -376,7 +376,7 @@ Public Class clsStockMovementLine
             dtsStockMovementLines = typConnection.dbcConnector.GetDataSet(sSQL)
             ' On an operation error the dataset is still returned unprocessed when the ID column
             ' can be set, otherwise Nothing.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsStockMovementLines) = DBConnector.TrueFalseErrorType.OperationError Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsStockMovementLines) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             Else

@@ -95,7 +95,7 @@ Public Class clsStockMovementPrint
     '                       and the stock movement print templates
     Private Sub New(ByVal typStockMovement As cls_StockMovement, ByVal typConnection As clsConnectionVars)
         Try
-            _sCompanyName = typConnection.prmParameters.GetParamID("SYS_PREFERENCES", ManageParameters.SearchParam_Types.SP_Code, "TITLE", ManageParameters.SearchParam_SortByTypes.SO_SortByID)
+            _sCompanyName = typConnection.prmParameters.GetParamID("SYS_PREFERENCES", ManageParameters.SearchParam_Types.Code, "TITLE", ManageParameters.SearchParam_SortByTypes.Description)
             _typStockMovement = typStockMovement
 
             _dtsMovementLines = clsStockMovementLine.GetStockMovementLines(_typStockMovement, typConnection)
@@ -121,7 +121,7 @@ Public Class clsStockMovementPrint
             _hstPrintFormats = _hstStandardFormats
 
             GetBinDetails(typConnection)
-            _sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SP_Code, "(Cont.)", ManageParameters.SearchParam_SortByTypes.SO_SortByID)
+            _sContinued = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "(Cont.)", ManageParameters.SearchParam_SortByTypes.Description)
 
         Catch Excep As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, Excep, MsgBoxStyle.Critical)
@@ -269,7 +269,7 @@ Public Class clsStockMovementPrint
             ' Compares the stored default with the numeric value of Yes. When they match, each
             ' batch row prints as its own product line instead of as batch lines beneath the
             ' product.
-            If _typMovementDefaults.GetValue_DefaultValue("SM_PRINT_PRODUCTBATCHLINE") = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.RT_NumField1)) Then
+            If _typMovementDefaults.GetValue_DefaultValue("SM_PRINT_PRODUCTBATCHLINE") = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 _bBatchBinOnProductLine = True
             End If
             'loop till all lines are done
@@ -466,24 +466,24 @@ Public Class clsStockMovementPrint
             ' The token is always replaced, with an empty string when this is not a reprint, so it
             ' never shows on the page.
             If _bReprint Then
-                sHeader.Replace("%Reprint%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SP_Code, "Reprint", ManageParameters.SearchParam_SortByTypes.SO_SortByID))
+                sHeader.Replace("%Reprint%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Reprint", ManageParameters.SearchParam_SortByTypes.Description))
             Else
                 sHeader.Replace("%Reprint%", "")
             End If
 
             If _bPick Then
                 If _bTransfer Then
-                    sHeader.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SP_Code, "Stock Transfer Pick", ManageParameters.SearchParam_SortByTypes.SO_SortByID))
+                    sHeader.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Stock Transfer Pick", ManageParameters.SearchParam_SortByTypes.Description))
                 Else
-                    sHeader.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SP_Code, "Stock Movement", ManageParameters.SearchParam_SortByTypes.SO_SortByID))
+                    sHeader.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Stock Movement", ManageParameters.SearchParam_SortByTypes.Description))
                 End If
             Else
-                sHeader.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SP_Code, "Stock Transfer", ManageParameters.SearchParam_SortByTypes.SO_SortByID))
+                sHeader.Replace("%DocumentTitle%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Stock Transfer", ManageParameters.SearchParam_SortByTypes.Description))
             End If
             If _bTransfer Then
-                sHeader.Replace("%DocumentNo%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SP_Code, "Transfer No", ManageParameters.SearchParam_SortByTypes.SO_SortByID))
+                sHeader.Replace("%DocumentNo%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Transfer No", ManageParameters.SearchParam_SortByTypes.Description))
             Else
-                sHeader.Replace("%DocumentNo%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SP_Code, "Movement No", ManageParameters.SearchParam_SortByTypes.SO_SortByID))
+                sHeader.Replace("%DocumentNo%", typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Movement No", ManageParameters.SearchParam_SortByTypes.Description))
             End If
 
             ' With the Australian accounting module the address shows the state description,
@@ -545,7 +545,7 @@ Public Class clsStockMovementPrint
             ' goes through FormatDate.
             sHeader.Replace("%PrintDate%", System.Web.HttpUtility.HtmlEncode(Format(DateTime.Today, "dd/MM/yyyy")))
 
-            usrUser.GetDetails(_typStockMovement.UserID, "", sUserName, CStr(_typStockMovement.UserID), "", AdvancedTextBox.eSearchField.SearchField_ID, typConnection.chlHandler)
+            usrUser.GetDetails(_typStockMovement.UserID, "", sUserName, CStr(_typStockMovement.UserID), "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             sHeader.Replace("%UserName%", System.Web.HttpUtility.HtmlEncode(sUserName))
             sReturnString = sHeader.ToString
         Catch Excep As Exception
@@ -577,7 +577,7 @@ Public Class clsStockMovementPrint
 
             sFooter.Replace("%PrintDate%", System.Web.HttpUtility.HtmlEncode(Format(DateTime.Today, "dd/MM/yyyy")))
 
-            usrUser.GetDetails(_typStockMovement.UserID, "", sUserName, CStr(_typStockMovement.UserID), "", AdvancedTextBox.eSearchField.SearchField_ID, typConnection.chlHandler)
+            usrUser.GetDetails(_typStockMovement.UserID, "", sUserName, CStr(_typStockMovement.UserID), "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             sFooter.Replace("%UserName%", System.Web.HttpUtility.HtmlEncode(sUserName))
             sReturnString = sFooter.ToString
 

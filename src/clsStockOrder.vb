@@ -42,10 +42,10 @@ Public Class clsStockOrder
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
 
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case CType(DBConnector.ResultTypeEnum.DBC_NoRecords, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.True
 
                 Case Else
                     For Each row As DataRow In dtsDataset.Tables(0).Rows
@@ -191,9 +191,9 @@ Public Class clsStockOrder
             Dim dsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQLstring)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case CType(DBConnector.ResultTypeEnum.DBC_NoRecords, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.True
 
                 Case Else
                     ' Every matching row is converted, with details unless header-only,
@@ -245,12 +245,12 @@ Public Class clsStockOrder
             Dim dsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQLstring)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case CType(DBConnector.ResultTypeEnum.DBC_NoRecords, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.True
 
                 Case Else
-                    If dsDataset.Tables(0).Rows(0).Item("InStocktake") = DBConnector.YesNoType.DBC_Yes Then _
+                    If dsDataset.Tables(0).Rows(0).Item("InStocktake") = DBConnector.YesNoType.Yes Then _
                         typStockOrder._WarehouseInStocktake = True
 
                     typStockOrder._ParentWarehouseID = CLng(dsDataset.Tables(0).Rows(0).Item("ParentWarehouseID"))
@@ -345,7 +345,7 @@ Public Class clsStockOrder
 
             ' No consignment is made while the order is PendingPickup or PickupCancelled;
             ' CreateConsignment repeats the same check.
-            If bResult = True And typStockOrder.RequiresPickup = DBConnector.YesNoType.DBC_Yes _
+            If bResult = True And typStockOrder.RequiresPickup = DBConnector.YesNoType.Yes _
                 AndAlso (typStockOrder.StatusID <> clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.PendingPickup) _
                     And typStockOrder.StatusID <> clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.PickupCancelled)) Then
                 bResult = CreateConsignment(typStockOrder, typConnection)
@@ -388,7 +388,7 @@ Public Class clsStockOrder
 
                 bDoEmail = (_typStockOrderDefaults.GetValue_DefaultValue(stdSTOCKORD_SEND_EMAIL) = clsYesNoVar.Yes(typConnection))
                 bHideEmailOption = _typStockOrderDefaults.GetValue_HideValue(stdSTOCKORD_SEND_EMAIL)
-                If typOldValues.IsStockReturn = DBConnector.YesNoType.DBC_Yes And bHideEmailOption = False Then bDoEmail = False
+                If typOldValues.IsStockReturn = DBConnector.YesNoType.Yes And bHideEmailOption = False Then bDoEmail = False
                 If bDoEmail Then
                     clsStockOrderEmail.StockOrderEmail(typOldValues, typConnection, bWithinTxn)
                 End If
@@ -491,7 +491,7 @@ Public Class clsStockOrder
                 If Not bFromBackOrder Then
                     sSQLstring = "SELECT OrderNo FROM StockOrder WHERE ID = " & typStockOrder.ID
                     Dim dsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQLstring)
-                    If typConnection.dbcConnector.DatasetIsEmpty(dsDataset) = DBConnector.TrueFalseErrorType.DBC_False Then
+                    If typConnection.dbcConnector.DatasetIsEmpty(dsDataset) = DBConnector.TrueFalseErrorType.False Then
                         typStockOrder.OrderNo = dsDataset.Tables(0).Rows(0).Item("OrderNo").ToString
                     End If
                 End If
@@ -504,7 +504,7 @@ Public Class clsStockOrder
                 bResult = CreateBackOrder(typStockOrder, typConnection)
             End If
 
-            If bResult = True And typStockOrder.RequiresPickup = DBConnector.YesNoType.DBC_Yes _
+            If bResult = True And typStockOrder.RequiresPickup = DBConnector.YesNoType.Yes _
                     AndAlso (typStockOrder.StatusID <> clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.PendingPickup) _
                     And typStockOrder.StatusID <> clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.PickupCancelled)) Then
 
@@ -541,7 +541,7 @@ Public Class clsStockOrder
                     Dim bDoEmail As Boolean = _typStockOrderDefaults.GetValue_DefaultValue(stdSTOCKORD_SEND_EMAIL) = clsYesNoVar.Yes(typConnection)
                     Dim bHideEmailOption As Boolean = _typStockOrderDefaults.GetValue_HideValue(stdSTOCKORD_SEND_EMAIL)
 
-                    If typStockOrder.IsStockReturn = DBConnector.YesNoType.DBC_No And bHideEmailOption = False Then
+                    If typStockOrder.IsStockReturn = DBConnector.YesNoType.No And bHideEmailOption = False Then
                         bDoEmail = False
                     End If
                     If bDoEmail Then
@@ -625,14 +625,14 @@ Public Class clsStockOrder
             Dim sBackOrderNo As String = ""
 
             typStockOrder.StatusID = typConnection.prmParameters.GetParamID("STOCK_ORDER_STATUS",
-                                                                             ManageParameters.SearchParam_Types.SP_By_Name,
+                                                                             ManageParameters.SearchParam_Types.NumField1,
                                                                              1,
-                                                                             ManageParameters.SearchParam_SortByTypes.ByID) '1 = Entered
+                                                                             ManageParameters.SearchParam_SortByTypes.ID) '1 = Entered
 
             typStockOrder.FinancialStatusID = typConnection.prmParameters.GetParamID("STOCK_ORDER_FIN_STATUS",
-                                                                                      ManageParameters.SearchParam_Types.SP_By_Name,
+                                                                                      ManageParameters.SearchParam_Types.NumField1,
                                                                                       1,
-                                                                                      ManageParameters.SearchParam_SortByTypes.ByID)
+                                                                                      ManageParameters.SearchParam_SortByTypes.ID)
             '1 = Financial Status Entered
 
             dblBackOrderNo = Val(typStockOrder.BackOrderNo) + 1
@@ -641,7 +641,7 @@ Public Class clsStockOrder
             typStockOrder.AssignedToID = 0
             typStockOrder._CreateBackOrder = False
             typStockOrder._IsReceipt = False
-            typStockOrder.PrintedFlag = DBConnector.YesNoType.DBC_No
+            typStockOrder.PrintedFlag = DBConnector.YesNoType.No
 
             typStockOrder.LastUpdated = Now
             typStockOrder.LastUserID = typConnection.chlHandler.UserID
@@ -708,7 +708,7 @@ Public Class clsStockOrder
 
             With typStockOrder
                 .BackOrderNo = "00"
-                .CreatedFromCustomerOrder = DBConnector.YesNoType.DBC_Yes
+                .CreatedFromCustomerOrder = DBConnector.YesNoType.Yes
                 .DateEntered = Now
                 .DateWanted = Now
                 .ETADate = Now
@@ -718,7 +718,7 @@ Public Class clsStockOrder
                 .PrincipalAddress = typCustomerOrder.DestinationAddress
                 .PrincipalAddressID = typCustomerOrder.DestinationAddressID
                 .PrincipalContact = typCustomerOrder.DestinationContactName
-                .PrincipalManFlag = DBConnector.YesNoType.DBC_Yes
+                .PrincipalManFlag = DBConnector.YesNoType.Yes
                 .PrincipalName = typCustomerOrder.DestinationName
                 .PrincipalTelephone = typCustomerOrder.DestinationTelephoneNo
 
@@ -730,13 +730,13 @@ Public Class clsStockOrder
                 .ReceiverAddress = typWarehouseAddress
                 .ReceiverAddressID = typWarehouseAddress.ID
                 .ReceiverContact = typWarehouse.ContactPerson
-                .ReceiverManFlag = DBConnector.YesNoType.DBC_No
+                .ReceiverManFlag = DBConnector.YesNoType.No
                 .ReceiverName = typWarehouse.Description
                 ' Only the first warehouse telephone number is used; with none, the copied
                 ' value stays.
                 If typWarehouse.TelephoneNos.Count > 0 Then .ReceiverTelephone = typWarehouse.TelephoneNos(0).TelephoneNo
 
-                .RequiresPickup = DBConnector.YesNoType.DBC_Yes
+                .RequiresPickup = DBConnector.YesNoType.Yes
                 .StatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Entered)
 
             End With
@@ -762,7 +762,7 @@ Public Class clsStockOrder
                 ' When the customer line has no product code, the code and description are
                 ' looked up by product ID.
                 If typStockOrderLine._ProductCode = "" Then _
-                objProduct.GetDetails(typStockOrderLine.ProductID, typStockOrderLine._ProductCode, typStockOrderLine.ProductDesc, "", "", AdvancedTextBox.eSearchField.SearchByID, typConnection.chlHandler)
+                objProduct.GetDetails(typStockOrderLine.ProductID, typStockOrderLine._ProductCode, typStockOrderLine.ProductDesc, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
                 ReDim Preserve typStockOrder.StockOrderLines(typStockOrder.StockOrderLines.Count)
                 typStockOrder.StockOrderLines(typStockOrder.StockOrderLines.Count - 1) = typStockOrderLine
@@ -850,7 +850,7 @@ Public Class clsStockOrder
             typWarehouse = clsWarehouse.GetWarehouse(typConnection, typStockOrder.WarehouseID, True)
             clsAddress.GetAddress(typConnection, typWarehouse.AddressID, typWarehouse.Address)
             typPickupDeliveryArea = clsPickupDeliveryArea.GetPickupDeliveryArea("WHERE DepotID = " & typWarehouse.DepotID &
-                                                                                " AND DepotFlag = " & DBConnector.YesNoType.DBC_Yes,
+                                                                                " AND DepotFlag = " & DBConnector.YesNoType.Yes,
                                                                                 typConnection)
 
             typPrincipal = clsPrincipal.GetPrincipal(typConnection, typStockOrder.PrincipalID, False)
@@ -939,8 +939,8 @@ Public Class clsStockOrder
                 ' Statuses, entry details and the auto flags are set only on new consignments,
                 ' so an update keeps the existing ones.
                 If .ID = 0 Then
-                    .PhysicalStatusID = Val(clsConsignmentStatusVar.GetValue(eConsignOperStatus.Entered, , typConnection))
-                    .FinancialStatusID = Val(clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Entered, , typConnection))
+                    .PhysicalStatusID = Val(clsConsignmentStatusVar.GetValue(eConsignOperStatus.Entered, ManageParameters.ReturnTypes.ID, typConnection))
+                    .FinancialStatusID = Val(clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Entered, ManageParameters.ReturnTypes.ID, typConnection))
                 End If
 
                 .Instructions = typStockOrder.Instructions
@@ -1151,13 +1151,13 @@ Public Class clsStockOrder
                         typConsignmentLine.DG_UOMID = typProdAltUOM.UOMID
                         typConsignmentLine.DGQty = dNewItemQty
                         typConsignmentLine.DGNumberOfPacks = CInt(dNewItemQty)
-                        typConsignmentLine.DGFreightFlag = DBConnector.YesNoType.DBC_Yes
+                        typConsignmentLine.DGFreightFlag = DBConnector.YesNoType.Yes
                         typConsignmentLine.FreightTypeID = lDGFreightTypeID
                     Else
                         typConsignmentLine.DG_UOMID = 0
                         typConsignmentLine.DGQty = 0
                         typConsignmentLine.DGNumberOfPacks = 0
-                        typConsignmentLine.DGFreightFlag = DBConnector.YesNoType.DBC_No
+                        typConsignmentLine.DGFreightFlag = DBConnector.YesNoType.No
                     End If
 
                     typConsignmentLine.DGClassID = typProduct.DGClassID
@@ -1707,7 +1707,7 @@ Public Class clsStockOrder
 
             Dim sSQLstring As String = ""
 
-            If eSearch <> AdvancedTextBox.eSearchField.SearchByID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 sSQLstring &= " SELECT TOP 2 * FROM ("
             End If
 
@@ -1721,14 +1721,14 @@ Public Class clsStockOrder
             sSQLstring &= " FROM "
             sSQLstring &= "   [StockOrder] "
 
-            If eSearch = AdvancedTextBox.eSearchField.SearchByID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQLstring &= " WHERE [StockOrder].[ID] = " & lID
             Else
                 sSQLstring &= " ) As [StockOrder] "
                 sSQLstring &= " WHERE "
 
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.SearchByCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQLstring &= " [OrderNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 End Select
 
@@ -1741,13 +1741,13 @@ Public Class clsStockOrder
             Dim dtsDataset As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQLstring)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
 
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
 
                     Return False
 
-                Case CType(DBConnector.ResultTypeEnum.DBC_NoRecords, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.True
 
                     Return False
 
@@ -1797,7 +1797,7 @@ Public Class clsStockOrder
             If _lCancelledOpStatusID = 0 Then
                 _lCancelledOpStatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Cancelled)
                 _lCancelledFinStatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", eStockOrderFinStatus.Cancelled)
-                _lReceiptedOpStatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.FullyReceived)
+                _lReceiptedOpStatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted)
 
 
             End If
@@ -1832,10 +1832,10 @@ Public Class clsStockOrder
                 sSQLstring = "SELECT TOP 1 ID FROM TMS_ManifestLine WHERE ConsignmentID = " & typStockOrder.ConsignmentID
                 dsDataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                    Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
-                    Case CType(DBConnector.ResultTypeEnum.DBC_NoRecords, DBConnector.TrueFalseErrorType)
+                    Case DBConnector.TrueFalseErrorType.True
                     Case Else
                         If typConnection.chlHandler.MLMsg_Handler("CancelStockOrder_7", MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.No Then Return False
                 End Select
@@ -1864,7 +1864,7 @@ Public Class clsStockOrder
             ' their lines rolled back. Stock returns that are not fully received get neither.
             If typStockOrder.StatusID = _lReceiptedOpStatusID Then
                 If bResult = True Then bResult = CreateCancellingTransactions(typStockOrder, typConnection)
-            ElseIf typStockOrder.IsStockReturn = DBConnector.YesNoType.DBC_No Then
+            ElseIf typStockOrder.IsStockReturn = DBConnector.YesNoType.No Then
                 sSQLstring = clsStockOrderLine.GetSQL_RollbackStockOrderLines(typStockOrder.ID, typConnection, True, bIsPartReceipt)
                 bResult = typConnection.dbcConnector.ExecTransaction(sSQLstring)
             End If
@@ -1875,7 +1875,7 @@ Public Class clsStockOrder
 
                         Dim typConsignment As cls_TMS_Consignment = clsConsignment.GetConsignment(typStockOrder.ConsignmentID, typConnection, True)
 
-                        If typConsignment.FinancialStatusID = clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Invoiced, , typConnection) Then
+                        If typConsignment.FinancialStatusID = clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Invoiced, ManageParameters.ReturnTypes.ID, typConnection) Then
                             'Because this consignment has already been invoiced we need to put the cancelling status changes into the history table. 
                             bResult = clsConsignment.UpdateConsigmmentStatus(typConsignment.ID, eConsignOperStatus.AccountingOnly, typConnection, CType(99, eConsignFinStatus), True, False)
                         Else
@@ -2011,18 +2011,18 @@ Public Class clsStockOrder
                             'We have to check whether other orders have used this data and if not safely delete it.
                             sSQLstring = "SELECT TOP 1 StockOrder.ID FROM Stockorder "
                             sSQLstring &= " INNER JOIN StockOrderLine ON StockOrderLine.StockOrderID = StockOrder.ID "
-                            sSQLstring &= " WHERE StockOrder.StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.FullyReceived)
+                            sSQLstring &= " WHERE StockOrder.StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted)
                             sSQLstring &= " AND StockOrderLine.ProductID = " & sol.ProductID
                             sSQLstring &= " AND CAST(StockOrder.ReceiptDate AS Date) = " & typConnection.dbcConnector.Date2SQL(typStockOrder.ReceiptDate.Date)
                             sSQLstring &= " AND StockOrder.ID <> " & typStockOrder.ID
                             dsDataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
                             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                                Case DBConnector.TrueFalseErrorType.Error
                                     ' A query error returns False without a message. The
                                     ' callers shown here roll back their transaction on False,
                                     ' which also undoes the movements already written.
                                     Return False
-                                Case CType(DBConnector.ResultTypeEnum.DBC_NoRecords, DBConnector.TrueFalseErrorType)
+                                Case DBConnector.TrueFalseErrorType.True
                                     sSQLstring = Pricing.clsProductCost.GetSQL_DeleteProductCost(typProductCost, typConnection.chlHandler, typConnection.prmParameters)
                                     bResult = typConnection.dbcConnector.ExecTransaction(sSQLstring)
                                     If bResult = False Then Return False
@@ -2068,16 +2068,16 @@ Public Class clsStockOrder
             ' The lock type parameter is looked up once and cached; 0 means not yet loaded.
             If _lLockTypeID = 0 Then _
                 _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE",
-                                                                         ManageParameters.SearchParam_Types.SP_By_Name,
+                                                                         ManageParameters.SearchParam_Types.NumField1,
                                                                          59,
-                                                                         ManageParameters.SearchParam_SortByTypes.ByID))
+                                                                         ManageParameters.SearchParam_SortByTypes.ID))
 
             typRecordLock = clsRecordLock.Populate(_lLockTypeID, lStockOrderID, typConnection)
 
             Select Case clsRecordLock.CheckLock(typRecordLock, False, typConnection, sLockedBy)
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
                     Return False
-                Case DBConnector.TrueFalseErrorType.DBC_True
+                Case DBConnector.TrueFalseErrorType.True
                     typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, {sLockedBy})
                     Return False
             End Select
@@ -2110,13 +2110,13 @@ Public Class clsStockOrder
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
                     'If this is the case then there is a problem.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ' DBC_False from DatasetIsEmpty means a row was found, that is, a later
                 ' non-cancelled back order exists.
-                Case DBConnector.TrueFalseErrorType.DBC_False
+                Case DBConnector.TrueFalseErrorType.False
                     'Don't want to do this if there is a later back order
                     typConnection.chlHandler.MLMsg_Handler("CancelStockOrder_6", MsgBoxStyle.Exclamation)
                     Return False
@@ -2171,7 +2171,7 @@ Public Class clsStockOrder
                 bResult = typConnection.dbcConnector.ExecTransaction(sSQLstring)
             End If
 
-            If bResult = True And typStockOrder.IsStockReturn = DBConnector.YesNoType.DBC_No Then
+            If bResult = True And typStockOrder.IsStockReturn = DBConnector.YesNoType.No Then
                 ' Stock returns are excluded. For other orders, ordered quantities are added
                 ' back to on-order, using the lines reloaded by CreateCancellingTransactions.
                 bResult = ReApplyCommittments(typStockOrder, False, typConnection)
@@ -2271,15 +2271,15 @@ Public Class clsStockOrder
             Dim dsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQLstring)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
 
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
 
-                Case CType(DBConnector.ResultTypeEnum.DBC_NoRecords, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.True
                     'Nothing to do.
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.DBC_False
+                Case DBConnector.TrueFalseErrorType.False
                     Dim typRow As DataRow = dsDataset.Tables(0).Rows(0)
                     typConnection.chlHandler.MLMsg_Handler("clsStockorder_3", MsgBoxStyle.Exclamation, {typRow.Item("ProductCode").ToString, typRow.Item("BinLocationCode").ToString})
                     Return True
@@ -2359,15 +2359,15 @@ Public Class clsStockOrder
 
             If _lLockTypeID = 0 Then
                 _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE",
-                                                                          ManageParameters.SearchParam_Types.SP_By_Name,
+                                                                          ManageParameters.SearchParam_Types.NumField1,
                                                                           59,
-                                                                          ManageParameters.SearchParam_SortByTypes.ByID))
+                                                                          ManageParameters.SearchParam_SortByTypes.ID))
             End If
 
             Select Case clsRecordLock.CheckLock(_lLockTypeID, lStockOrderID, False, typConnection, sLockedBy)
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
                     Return False
-                Case DBConnector.TrueFalseErrorType.DBC_True
+                Case DBConnector.TrueFalseErrorType.True
                     typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, {sLockedBy})
                     Return False
             End Select
@@ -2397,11 +2397,11 @@ Public Class clsStockOrder
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case CType(DBConnector.ErrorTypeEnum.DBC_Error, DBConnector.TrueFalseErrorType)
+                Case DBConnector.TrueFalseErrorType.Error
                     'If this is the case then there is a problem.
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.DBC_False
+                Case DBConnector.TrueFalseErrorType.False
                     'Don't want to do this if there is a later back order
                     typConnection.chlHandler.MLMsg_Handler("CancelStockOrder_6", MsgBoxStyle.Exclamation)
                     Return False
@@ -2426,7 +2426,7 @@ Public Class clsStockOrder
                 bResult = CreateCancellingTransactions(typStockOrder, typConnection)
             End If
 
-            If bResult = True And typStockOrder.IsStockReturn = DBConnector.YesNoType.DBC_No Then
+            If bResult = True And typStockOrder.IsStockReturn = DBConnector.YesNoType.No Then
                 bResult = ReApplyCommittments(typStockOrder, False, typConnection)
             End If
 
@@ -2521,13 +2521,13 @@ Public Class clsStockOrder
             dsdataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsdataset)
-                Case DBConnector.ErrorTypeEnum.DBC_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return -1
 
-                Case DBConnector.ResultTypeEnum.DBC_NoRecords
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.DBC_False
+                Case DBConnector.TrueFalseErrorType.False
                     ' Because of DISTINCT, more than one row means more than one bin.
                     If dsdataset.Tables(0).Rows.Count > 1 Then Return -1
                     Return CLng(dsdataset.Tables(0).Rows(0).Item("BinLocationID"))
@@ -2585,9 +2585,9 @@ Public Class clsStockOrder
             Dim lClientRef As Int64
 
             lClientRef = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE",
-                                                                 ManageParameters.SearchParam_Types.SP_By_Name,
+                                                                 ManageParameters.SearchParam_Types.NumField1,
                                                                  59,
-                                                                 ManageParameters.SearchParam_SortByTypes.ByID)
+                                                                 ManageParameters.SearchParam_SortByTypes.ID)
 
             clsRecordLock.UnLockRecord(lClientRef, lStockOrderID, typConnection)
         Catch ex As Exception
@@ -2727,13 +2727,13 @@ Public Class clsStockOrder
                 Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(SQLString)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
 
-                    Case DBConnector.ErrorTypeEnum.DBC_Error
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                    Case DBConnector.ResultTypeEnum.DBC_NoRecords
+                    Case DBConnector.TrueFalseErrorType.True
                         'Nothing to do.
 
-                    Case DBConnector.TrueFalseErrorType.DBC_False
+                    Case DBConnector.TrueFalseErrorType.False
                         typConnection.chlHandler.MLMsg_Handler("UpdateReleaseForReceiptFlag_1", MsgBoxStyle.Exclamation)
                         Return False
 
@@ -2797,7 +2797,7 @@ Public Class clsStockOrder
             typStockOrder._ChargeTypePricingCodeID = 0
             If typStockOrder.ChargeTypeID <= 0 Then Exit Sub
 
-            sPricingCode = clsParamVar.GetValue(typConnection, "CHARGE_TYPE_FEATURES", , typStockOrder.ChargeTypeID).ToString
+            sPricingCode = clsParamVar.GetValue(typConnection, "CHARGE_TYPE_FEATURES", ManageParameters.ReturnTypes.ID, typStockOrder.ChargeTypeID).ToString
             lPricingCode = CLng(Val(sPricingCode))
             typStockOrder._ChargeTypePricingCodeID = lPricingCode
         Catch ex As Exception

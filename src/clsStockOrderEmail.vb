@@ -62,7 +62,7 @@ Public Class clsStockOrderEmail
                             lstEmail.Add(clsEmail.Populate_Email(typConnection, dtsDataset, iRow))
                         Next
 
-                    Case TrueFalseErrorType.Error_Occurred
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
 
                 End Select

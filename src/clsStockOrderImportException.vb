@@ -42,7 +42,7 @@ Public Class clsStockOrderImportException
                         typStockOrderImportException.IsExceptionCleared = dtrDataRow("IsExceptionCleared")
                         dtrDataRow = Nothing
 
-                    Case TrueFalseErrorType.Error_Occurred
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
 
                 End Select
@@ -333,7 +333,7 @@ Public Class clsStockOrderImportException
                     Return False
                 Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.Error_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

@@ -925,7 +925,7 @@ Public Class clsStockOrderLine
             ' On an error an empty DataView with no table is returned. Populate_StockOrderLine
             ' reports that case instead of reading rows.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsStockOrderLine)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else
                     gcmlFunction.SetDefault(dtsStockOrderLine, "")

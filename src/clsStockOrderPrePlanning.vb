@@ -234,7 +234,7 @@ Public Class clsStockOrderPrePlanning
             Dim tefError As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(ds_View)
 
             ' Only an error yields Nothing; an empty result still produces a view.
-            If tefError = DBConnector.TrueFalseErrorType.TFE_Error Then
+            If tefError = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
             Else

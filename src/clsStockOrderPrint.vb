@@ -242,10 +242,10 @@ Public Class clsStockOrderPrint
             ' last load.
             If _hstPrintFormats Is Nothing Or _typConnection.chlHandler.Language.CurrentLanguageID <> _lLastLanguageID Then
                 LoadFormats()
-                _sTelephoneNo = _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.EnumCode, "Telephone")
-                _sFaxNumber = _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.EnumCode, "Fax")
-                _sRePrinted = _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.EnumCode, "Reprint")
-                _sContinued = _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.EnumCode, "(Cont.)")
+                _sTelephoneNo = _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Telephone")
+                _sFaxNumber = _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Fax")
+                _sRePrinted = _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint")
+                _sContinued = _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "(Cont.)")
 
             ElseIf clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "STOCK_ORDER_PRINT_FORMAT", _typConnection) = True Then
                 LoadFormats()
@@ -381,7 +381,7 @@ Public Class clsStockOrderPrint
             Dim sPickupClientDetail As String = "" '#2997 - Stock Order Reports: Cannot print Pick up Location as Principal Client
 
             Dim clsPartyObject As New clsPrincipal
-            clsPartyObject.GetDetails(_typStockorder.PrincipalID, sPrincipalNo, sPrincipalName, "", "", AdvancedTextBox.eSearchField.ItemCode, _typConnection.chlHandler)
+            clsPartyObject.GetDetails(_typStockorder.PrincipalID, sPrincipalNo, sPrincipalName, "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
 
             If _bStockReturnMode = True Then
                 ' Return mode takes precedence over the received header for status enum 2.
@@ -395,7 +395,7 @@ Public Class clsStockOrderPrint
             End If
 
             If _bReprinted = True Then
-                stbBuffer.Replace("%Reprint%", _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.EnumCode, "Reprint"))
+                stbBuffer.Replace("%Reprint%", _prmParam.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint"))
 
 
             Else

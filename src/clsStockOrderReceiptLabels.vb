@@ -116,7 +116,7 @@ Public Class clsStockOrderReceiptLabels
             ' Compares the setting against the YESNO parameter for 1. A match uses the product's
             ' own storage UOM. Any other value uses the alternative UOM with the largest
             ' ConversionQty, which gives the fewest labels.
-            If lDefaultStorageUOM = clsParamVar.GetID(typConnection, "YESNO", 1, ReturnTypes.DefaultValue, False) Then
+            If lDefaultStorageUOM = clsParamVar.GetID(typConnection, "YESNO", 1, ReturnTypes.NumField1, False) Then
                 sSQL &= "       AND StorageUOM.UOMID = PR.Storage_UOMID " & vbNewLine
             Else
                 sSQL &= "       AND StorageUOM.UOMID = (SELECT TOP 1 UOMID " & vbNewLine
@@ -182,7 +182,7 @@ Public Class clsStockOrderReceiptLabels
 
             'get the html label for all stock on the SO
             Dim lStatusID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS",
-                                                        clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.DefaultValue, False)
+                                                        clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
             ' The first row's status picks the template for every row. All rows come from the same
             ' stock order, so they share one status. An empty dataset makes Rows(0) throw, which
             ' is reported, and Print then returns False.
@@ -428,8 +428,8 @@ Public Class clsStockOrderReceiptLabels
 
             'UseByDate
             If typTraceability.UseByDateEnterable AndAlso typLabelDetails.UseByDate.Year > 1 Then
-                lFieldParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", clsProductTraceability.BatchFieldFixed.UseByDate, ReturnTypes.DefaultValue, False)
-                sGS1Prefix = CType(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.[Object], lFieldParamID, ReturnTypes.VarChar, False, False), String)
+                lFieldParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", clsProductTraceability.BatchFieldFixed.UseByDate, ReturnTypes.NumField1, False)
+                sGS1Prefix = CType(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, lFieldParamID, ReturnTypes.Code, False, False), String)
                 If Not (sGS1Prefix = "") Then
                     ' yyMMdd gives six digits, two each for year, month and day, so prefix P and a
                     ' use-by date give P followed by those six digits.
@@ -439,8 +439,8 @@ Public Class clsStockOrderReceiptLabels
 
             'ManufactureDate
             If typTraceability.ManufactureDateEnterable AndAlso typLabelDetails.MfgDate.Year > 1 Then
-                lFieldParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", clsProductTraceability.BatchFieldFixed.ManufactureDate, ReturnTypes.DefaultValue, False)
-                sGS1Prefix = CType(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.[Object], lFieldParamID, ReturnTypes.VarChar, False, False), String)
+                lFieldParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", clsProductTraceability.BatchFieldFixed.ManufactureDate, ReturnTypes.NumField1, False)
+                sGS1Prefix = CType(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, lFieldParamID, ReturnTypes.Code, False, False), String)
                 If Not (sGS1Prefix = "") Then
                     sReturn &= sGS1Prefix & typLabelDetails.MfgDate.ToString("yyMMdd")
                 End If
@@ -448,8 +448,8 @@ Public Class clsStockOrderReceiptLabels
 
             'BatchSerial
             If typTraceability.BatchSerialEnterable AndAlso Not (typLabelDetails.Batch = "") AndAlso typLabelDetails.BatchDataExists Then
-                lFieldParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", clsProductTraceability.BatchFieldFixed.BatchSerial, ReturnTypes.DefaultValue, False)
-                sGS1Prefix = CType(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.[Object], lFieldParamID, ReturnTypes.VarChar, False, False), String)
+                lFieldParamID = clsParamVar.GetID(typConnection, "ICS_FIELD", clsProductTraceability.BatchFieldFixed.BatchSerial, ReturnTypes.NumField1, False)
+                sGS1Prefix = CType(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.NumField1, lFieldParamID, ReturnTypes.Code, False, False), String)
                 If Not (sGS1Prefix = "") Then
                     ' Only the first 30 characters of the batch go into the barcode. The printed
                     ' text keeps the full batch.
@@ -537,7 +537,7 @@ Public Class clsStockOrderReceiptLabels
 
             'Get Defaults
             Dim mdvVariables As New clsDefaultValueVar(typConnection, "STOCK_ORDER")
-            Dim lStatusID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.DefaultValue, False)
+            Dim lStatusID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
             mdvVariables.GetValue_DefaultValue("LABEL_STORAGE_UOM") '1=Default, 0=Highest
 
             'Get the most recent stock
@@ -563,7 +563,7 @@ Public Class clsStockOrderReceiptLabels
             sSQL &= " INNER JOIN StockOrderLine ON StockOrderLine.StockOrderID = StockOrder.ID "
             sSQL &= " AND StockOrderLine.ProductID = " & typProdWHBatchBin.ProductID
             sSQL &= " AND StockOrder.WarehouseID = " & typProdWHBatchBin.WarehouseID
-            sSQL &= " AND StockOrder.StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.DefaultValue, False)
+            sSQL &= " AND StockOrder.StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
             sSQL &= " INNER JOIN StockOrderBatchDetail AS StockOrderBatch ON StockOrderBatch.StockOrderLineID = StockOrderLine.ID  "
             sSQL &= " AND StockOrderBatch.SerialBatch = " & typConnection.dbcConnector.Str2SQL(typProdWHBatchBin.Serial_Batch)
             ' Mapping NULL to the same fixed date on both sides makes an unset date in the bin

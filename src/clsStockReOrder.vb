@@ -24,7 +24,7 @@ Public Class clsStockReOrder
             ' DatasetIsEmpty answers three ways: Else is a data error, True means no rows, and
             ' False means there is at least one row to read.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Else
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.False
@@ -614,7 +614,7 @@ Public Class clsStockReOrder
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.Else
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 

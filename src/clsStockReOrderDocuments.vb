@@ -12,9 +12,9 @@ Public Class clsStockReOrderDocuments
         Dim lstStockReOrderDocuments As New List(Of cls_StockReOrderDocuments)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Not_OK
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.It_Is_OK
+                Case DBConnector.TrueFalseErrorType.False
                     For Each rwRow As DataRow In dtsDataset.Tables(0).Rows
                         With rwRow
                             Dim typStockReOrderDocuments As New cls_StockReOrderDocuments

@@ -18,9 +18,9 @@ Public Class clsStockReOrderLine
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.TrueExpression ' Empty
+                Case DBConnector.TrueFalseErrorType.True ' Empty
 
-                Case DBConnector.TrueFalseErrorType.FalseExpression ' Ok
+                Case DBConnector.TrueFalseErrorType.False ' Ok
 
                     With dtsDataset.Tables(0).Rows(lRow)
 
@@ -55,7 +55,7 @@ Public Class clsStockReOrderLine
 
                     End With
 
-                Case DBConnector.TrueFalseErrorType.ErrorExpression ' Error
+                Case DBConnector.TrueFalseErrorType.Error ' Error
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
@@ -435,15 +435,15 @@ Public Class clsStockReOrderLine
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsProducts)
 
-                Case DBConnector.TrueFalseErrorType.TrueExpression ' Empty
+                Case DBConnector.TrueFalseErrorType.True ' Empty
 
-                Case DBConnector.TrueFalseErrorType.FalseExpression ' Ok
+                Case DBConnector.TrueFalseErrorType.False ' Ok
 
                     For Each pDR As DataRow In dtsProducts.Tables(0).Rows
                         GetManuallyAddedProducts.Add(CType(pDR("ProductID"), Long))
                     Next
 
-                Case DBConnector.TrueFalseErrorType.ErrorExpression ' Error
+                Case DBConnector.TrueFalseErrorType.Error ' Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             End Select

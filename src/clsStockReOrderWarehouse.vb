@@ -20,8 +20,8 @@ Public Class clsStockReOrderWarehouse
             ' dataset gives an empty list with no error. Error_Encountered reports the connector's
             ' stored exception.
             eErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If eErrorType <> TrueFalseErrorType.Error_Encountered Then
-                If eErrorType = TrueFalseErrorType.TrueFalse_False Then
+            If eErrorType <> TrueFalseErrorType.Error Then
+                If eErrorType = TrueFalseErrorType.False Then
                     For Each drwRow As DataRow In dtsDataset.Tables(0).Rows
                         Dim typStockReOrderWarehouse As New cls_StockReOrderWarehouse
                         ' Columns are read by name and assigned late-bound under Option Strict

@@ -3,7 +3,7 @@ Imports DBConnector
 Imports LANTAVIA_Enums
 Imports StdGrid
 Imports ManageParameters
-Imports LANTAVIAGrid
+Imports ICSGrid
 Imports PdfSharp
 ''' <summary>
 ''' Data access for stock regrades. It covers the SQL for the header, the save that posts paired
@@ -26,7 +26,7 @@ Public Class clsStockRegrade
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorReturn
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
 
                 Case TrueFalseErrorType.False
@@ -876,7 +876,7 @@ Public Class clsStockRegrade
                 dtsGetStockRegradeNo = .GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dtsGetStockRegradeNo)
-                    Case TrueFalseErrorType.ErrorReturn
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod().Name, .GetErrorException, vbCritical)
 
                     Case TrueFalseErrorType.False
@@ -923,7 +923,7 @@ Public Class clsStockRegrade
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsGetDetails)
 
-                Case TrueFalseErrorType.ErrorReturn
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return FALSE
 

@@ -95,7 +95,7 @@ Public Class clsStockSnapshot
         Dim typWMS_StockSnapshot As New cls_WMS_StockSnapshot
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) 'Most likely first hting in this procedure should be a check, to see if the dataset holds any records ?
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                 Case DBConnector.TrueFalseErrorType.True
                     ' lRow picks which row to load. Only the two date columns are checked for
@@ -142,7 +142,7 @@ Public Class clsStockSnapshot
             Dim dstSnapshot As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstSnapshot)
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
@@ -201,7 +201,7 @@ Public Class clsStockSnapshot
             Dim dstResults As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstResults)
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                 Case DBConnector.TrueFalseErrorType.False
                     Return CLng(0)
@@ -225,7 +225,7 @@ Public Class clsStockSnapshot
             Dim dstResults As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstResults)
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                 Case DBConnector.TrueFalseErrorType.False
                     Return CLng(0)
@@ -426,7 +426,7 @@ Public Class clsStockSnapshot
                 Dim dstResults As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstResults)
-                    Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                    Case DBConnector.TrueFalseErrorType.Error
                         Return 0
                     Case DBConnector.TrueFalseErrorType.True
                         Dim sList As String = ""
@@ -629,7 +629,7 @@ Public Class clsStockSnapshot
             ' called during the run, and the flag is checked between steps.
             _bAbort = False
             Dim eCalcMethod As eStorageCalcType = CType(clsParamVar.GetEnum(typConnection, "STORAGE_CALC_TYPE" _
-                                                                 , typPrincipal.StorageCalcMethodID, ManageParameters.ReturnTypes.rtPARAM_CODE), eStorageCalcType)
+                                                                 , typPrincipal.StorageCalcMethodID, ManageParameters.ReturnTypes.NumField1), eStorageCalcType)
 
             ' When the principal's method code resolves to -9999, the snapshot falls back to
             ' virtual pallets by product and bin.
@@ -922,7 +922,7 @@ Public Class clsStockSnapshot
                 iInterval = EnumIntervalType.Week
                 iFrequency = 1
             Else
-                iInterval = CType(clsParamVar.GetEnum(typConnection, "INTERVAL", typStoragePrefs.GetValue_DefaultValue("STORAGE_INTERVAL"), ManageParameters.ReturnTypes.rtPARAM_CODE), EnumIntervalType)
+                iInterval = CType(clsParamVar.GetEnum(typConnection, "INTERVAL", typStoragePrefs.GetValue_DefaultValue("STORAGE_INTERVAL"), ManageParameters.ReturnTypes.NumField1), EnumIntervalType)
                 iFrequency = CInt(typStoragePrefs.GetValue_DefaultValue("STORAGE_FREQUENCY"))
             End If
         Catch ex As Exception
@@ -1461,7 +1461,7 @@ Public Class clsStockSnapshot
             Dim dst As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dst)
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
@@ -1496,7 +1496,7 @@ Public Class clsStockSnapshot
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstTest)
 
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
@@ -1530,7 +1530,7 @@ Public Class clsStockSnapshot
             Dim dstTest As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstTest)
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     'error
                     Return False
                 Case DBConnector.TrueFalseErrorType.False
@@ -1751,7 +1751,7 @@ Public Class clsStockSnapshot
             Dim dst As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dst)
 
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     Return False
 
                 Case DBConnector.TrueFalseErrorType.True
@@ -1794,7 +1794,7 @@ Public Class clsStockSnapshot
             Dim dst As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dst)
 
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     Return False
 
                 Case DBConnector.TrueFalseErrorType.True
@@ -1826,10 +1826,10 @@ Public Class clsStockSnapshot
             ' Shares the cached pallet UOM with PopulatePalletUOMID. Once either sets it, the
             ' other's lookup is skipped.
             If _lPalletUOMID = 0 Then
-                Dim lUOMType As Long = clsParamVar.GetID(typConnection, "UOM_TYPE", 1, ManageParameters.ReturnTypes.rtPARAM_CODE)
+                Dim lUOMType As Long = clsParamVar.GetID(typConnection, "UOM_TYPE", 1, ManageParameters.ReturnTypes.NumField1)
                 _lPalletUOMID = CLng(typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE" _
                                                             , CType(5, ManageParameters.SearchParam_Types) _
-                                                            , CStr(lUOMType), ManageParameters.SearchParam_SortByTypes.sbtPARTS2_PART1))
+                                                            , CStr(lUOMType), ManageParameters.SearchParam_SortByTypes.ID))
 
                 If _lPalletUOMID = 0 Then
                     RaiseEvent ShowErrorMessage(Me, New ShowErrorMessageArgs("clsStockSnapshot_2", typPrincipal.Customer.DebtorNo))
@@ -1852,7 +1852,7 @@ Public Class clsStockSnapshot
             Dim dst As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dst)
 
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
 
                 Case DBConnector.TrueFalseErrorType.True
@@ -2084,7 +2084,7 @@ Public Class clsStockSnapshot
             sSQL.AppendLine("     , Product.Storage_UOMID ")
             ' Orders at physical status code 2 use the ordered quantity. Later statuses use the
             ' shipped quantity.
-            sSQL.AppendLine("     , SUM(CASE WHEN CustomerOrder.OperationalStatusID = " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.rtPARAM_CODE)) & " THEN ")
+            sSQL.AppendLine("     , SUM(CASE WHEN CustomerOrder.OperationalStatusID = " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.NumField1)) & " THEN ")
             ' Converts the order line to base units with its own UOM, then to storage units.
             ' Example: 5 cartons of 12 is 60 units, and with 24 per storage unit that gives 2.5.
             sSQL.AppendLine("         ROUND((CustomerOrderLine.QtyOrdered * ProdAltUOM.ConversionQty) / ISNULL(StorageUOM.ConversionQty, 1), 6) ")
@@ -2111,10 +2111,10 @@ Public Class clsStockSnapshot
             ' Only orders that have a receiver are charged to the receiver.
             sSQL.AppendLine("AND CustomerOrder.DestinationID > 0  ")
             ' Only orders at physical status codes 2 to 5 count as goods held for a receiver.
-            sSQL.Append("AND CustomerOrder.OperationalStatusID IN (" & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.rtPARAM_CODE)))
-            sSQL.Append(", " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.rtPARAM_CODE)))
-            sSQL.Append(", " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.rtPARAM_CODE)))
-            sSQL.Append(", " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 5, ManageParameters.ReturnTypes.rtPARAM_CODE)))
+            sSQL.Append("AND CustomerOrder.OperationalStatusID IN (" & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.NumField1)))
+            sSQL.Append(", " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.NumField1)))
+            sSQL.Append(", " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.NumField1)))
+            sSQL.Append(", " & CStr(clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 5, ManageParameters.ReturnTypes.NumField1)))
             sSQL.AppendLine(")")
             sSQL.Append("GROUP BY CustomerOrderLine.ProductID, Product.Storage_UOMID, Product.DGClassID, CustomerOrder.PrincipalID, Product.StorageProdGroupID, Product.ProductGroupID")
             sSQL.AppendLine(", ProdAltUOM.Volume, CustomerOrder.DestinationID")
@@ -2289,7 +2289,7 @@ Public Class clsStockSnapshot
             dstSnapshot = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstSnapshot)
-                Case DBConnector.TrueFalseErrorType.Not_WorkingCorrectly
+                Case DBConnector.TrueFalseErrorType.Error
                     Return False
                 Case DBConnector.TrueFalseErrorType.False
                     Return True
@@ -2406,8 +2406,8 @@ Public Class clsStockSnapshot
 
             'Get the UOMID for the main unit quantity ...
             Dim lMainPalletUOMID As Long = CLng(typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE" _
-                                                                        , ManageParameters.SearchParam_Types.sptUNITOFMEAS_PARTFULLPARTSHORTDESC _
-                                                                        , "1", ManageParameters.SearchParam_SortByTypes.sbtPARTS2_PART1))
+                                                                        , ManageParameters.SearchParam_Types.NumField1 _
+                                                                        , "1", ManageParameters.SearchParam_SortByTypes.ID))
             If lMainPalletUOMID > 0 Then
                 _lPalletUOMID = lMainPalletUOMID
                 Return True

@@ -195,13 +195,13 @@ Public Class clsStockTransaction
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.FLAGERROR
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.FLAGFALSE
+                Case TrueFalseErrorType.False
                     typFunctionReturnValue = Populate_WMS_StockTransaction(dtsDataset.Tables(0), typConnection, lRow)
 
-                Case TrueFalseErrorType.FLAGTRUE
+                Case TrueFalseErrorType.True
 
             End Select
         Catch ex As Exception

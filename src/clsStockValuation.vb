@@ -435,10 +435,10 @@ Public Class clsStockValuation
             ' For an empty dataset the new, unpopulated object is returned, with ID 0. Callers can
             ' use ID = 0 to detect "not found".
             Dim bResult As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If bResult = DBConnector.TrueFalseErrorType.ErrorOccured Then
+            If bResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Exit Try
-            ElseIf bResult = DBConnector.TrueFalseErrorType.DatasetIsEmpty Then
+            ElseIf bResult = DBConnector.TrueFalseErrorType.True Then
                 Exit Try
             End If
 

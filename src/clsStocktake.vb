@@ -1,7 +1,7 @@
 Imports CentralHandlerLibrary
 Imports AdvancedTextBox
 Imports DBConnector
-Imports DBConnector.iDatabaseInterface
+Imports iDatabaseInterface = DBConnector.iDatabaseInterface
 Imports ManageParameters
 ''' <summary>
 ''' Stocktake header data access and processing. Generates count sheets and reserves stock, posts
@@ -388,13 +388,13 @@ Public Class clsStocktake
     Public Shared Function ResetIncorrectStocktakeFlags(ByVal typConnection As clsConnectionVars, ByVal lWarehouseID As Int64) As Boolean
         Try
             Dim sSQLString As String = "IF NOT EXISTS(SELECT ID FROM Stocktake WHERE WarehouseID = " & lWarehouseID & " AND StocktakeStatusID IN("
-            sSQLString &= clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.CreatedTransCancelled, ReturnTypes.ReturnAll)
-            sSQLString &= "," & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.Generated, ReturnTypes.ReturnAll)
+            sSQLString &= clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.CreatedTransCancelled, ReturnTypes.NumField1)
+            sSQLString &= "," & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.Generated, ReturnTypes.NumField1)
             ' Under the RELEASE_ON_UPDATE client preference, stock stays held through
             ' CountCompleted and EntryCompleted, so those statuses also block the reset.
             If clsClientPreferences.GetClientPrefDefaultID("RELEASE_ON_UPDATE", typConnection) = clsYesNoVar.Yes(typConnection) Then
-                sSQLString &= "," & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.CountCompleted, ReturnTypes.ReturnAll)
-                sSQLString &= "," & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.EntryCompleted, ReturnTypes.ReturnAll)
+                sSQLString &= "," & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.CountCompleted, ReturnTypes.NumField1)
+                sSQLString &= "," & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.EntryCompleted, ReturnTypes.NumField1)
             End If
             sSQLString &= ")) " & vbNewLine
             sSQLString &= " BEGIN " & vbNewLine
@@ -408,7 +408,7 @@ Public Class clsStocktake
             sSQLString &= " FROM WMS_ProdWH "
             sSQLString &= " WHERE WMS_ProdWH.WarehouseID = " & lWarehouseID & vbNewLine
             sSQLString &= " UPDATE WMS_Warehouse SET InStocktake = 0 FROM WMS_Warehouse WHERE ID = " & lWarehouseID & vbNewLine
-            sSQLString &= " UPDATE WMS_Package SET InStocktake =" & clsPackage.InStocktake_Enum.No & vbNewLine
+            sSQLString &= " UPDATE WMS_Package SET InStocktake =" & DBConnector.YesNoType.No & vbNewLine
             sSQLString &= " WHERE WMS_Package.WarehouseID = " & lWarehouseID & vbNewLine & vbNewLine
             sSQLString &= " END "
             typConnection.dbcConnector.ExecSQL(sSQLString)
@@ -481,14 +481,14 @@ Public Class clsStocktake
             Dim typDefaults As New clsDefaultValueVar(typConnection, "STOCKTAKE")
             Dim typStocktake As cls_Stocktake = GetStocktake(lStocktakeID, False, typConnection)
             Dim lStatus As Int64
-            Select Case clsParamVar.GetEnum(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, typStocktake.StocktakeStatusID, ReturnTypes.ReturnAll)
+            Select Case clsParamVar.GetEnum(typConnection, clsParamName.StocktakeStatus, typStocktake.StocktakeStatusID, ReturnTypes.NumField1)
                 ' Generated and CreatedTransCancelled stocktakes always hold stock, because
                 ' precounting can happen without releasing it.
-                Case clsParamVar.STOCKTAKE_STATUS.CreatedTransCancelled, clsParamVar.STOCKTAKE_STATUS.Generated
+                Case eStocktakeStatus.CreatedTransCancelled, eStocktakeStatus.Generated
                     'Need release stock as Sales can Precount a stocktake without releasing the stock
                     sSQLString = GetSQL_ReleaseStock(lStocktakeID, typConnection)
 
-                Case clsParamVar.STOCKTAKE_STATUS.Updated
+                Case eStocktakeStatus.Updated
                     typConnection.chlHandler.MLMsg_Handler("clsStocktake_3", MsgBoxStyle.Exclamation)
                     Return False
                 Case Else
@@ -501,7 +501,7 @@ Public Class clsStocktake
 
             End Select
 
-            lStatus = clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.Cancelled, ReturnTypes.ReturnAll)
+            lStatus = clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.Cancelled, ReturnTypes.NumField1)
             ' The status change is appended after any release SQL so both run through
             ' CompleteTransaction together.
             sSQLString &= "UPDATE [Stocktake] SET STOCKTAKESTATUSID=" & lStatus & " WHERE [ID] = " & lStocktakeID
@@ -530,7 +530,7 @@ Public Class clsStocktake
             ' DO_NOT_COUNT_WIP is compared with the YESNO Yes parameter ID. When set, the
             ' WIP-specific steps are added to the batch.
             If Val(typDefaults.GetValue(clsDefaultValueVar.DefaultVar.DO_NOT_COUNT_WIP, clsDefaultValueVar.EnumReturnValue.DefaultValue)) = _
-            clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.YESNO, clsYesNoVar.YesNo.Yes) Then
+            clsParamVar.GetID(typConnection, clsParamName.YesNo, DBConnector.YesNoType.Yes) Then
                 bDoNotCountWIP = True
             End If
 
@@ -574,7 +574,7 @@ Public Class clsStocktake
                 ' The status changes only after the transactions are inserted, because
                 ' GetSQL_InsertStockTransactions joins on the EntryCompleted status.
                 sSQLString &= " UPDATE [Stocktake] SET " & vbNewLine
-                sSQLString &= "  [StocktakeStatusID] = " & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.Updated, ReturnTypes.ReturnAll) & vbNewLine
+                sSQLString &= "  [StocktakeStatusID] = " & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.Updated, ReturnTypes.NumField1) & vbNewLine
                 sSQLString &= " WHERE ID = " & typLineEntryList(lIndex) & vbNewLine & vbNewLine
 
                 'Added for update job and batchcard parts used
@@ -609,7 +609,7 @@ Public Class clsStocktake
                 ' Uncounted lines and lines without a variance leave package lines untouched.
                 sSQLString &= " AND SL.CountQty IS NOT NULL AND SL.CountQty <> SL.SOHQty "
                 sSQLString &= " WHERE SL.StocktakeID = " & lStocktakeID
-                sSQLString &= " AND WMS_Package.IsDespatched = " & clsPackage.YesNo_Enum.No & vbNewLine & vbNewLine
+                sSQLString &= " AND WMS_Package.IsDespatched = " & DBConnector.YesNoType.No & vbNewLine & vbNewLine
 
                 ' A package whose stocktake line was recorded in a different bin is moved to that
                 ' bin, using the same moved-line test as the transactions.
@@ -677,7 +677,7 @@ Public Class clsStocktake
     Private Shared Function GetSQL_UpdateMfgJobPartsUsed(ByVal lStocktakeID As Int64, ByVal bDoNotCountWIP As Boolean, ByVal typConnection As clsConnectionVars) As String
         Dim sSQLString As String = ""
         Try
-            If Not clsModulesInstalled.IsModuleInst(LANTAVIA_Enums.enumLANTAVIAModules.MFGJOBBING, typConnection) Then Return ""
+            If Not clsModulesInstalled.IsModuleInst(ICS_Enums.enumLANTAVIAModules.MFGJOBBING, typConnection) Then Return ""
 
             ' ISNULL treats an uncounted line as counted zero. A job line with SOHQty 5 and
             ' CountQty NULL therefore lowers PickedQty by 5.
@@ -1076,7 +1076,7 @@ Public Class clsStocktake
             ' Only a stocktake whose status is EntryCompleted produces rows.
             ' UpdateStocktakeVariance therefore has to insert these before it sets the status to
             ' Updated in the same batch.
-            sSQLString &= " AND S.StocktakeStatusID = " & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.EntryCompleted, ReturnTypes.ReturnAll) & ")" & vbNewLine
+            sSQLString &= " AND S.StocktakeStatusID = " & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.EntryCompleted, ReturnTypes.NumField1) & ")" & vbNewLine
             sSQLString &= "      INNER JOIN [Product] [Prod] ON SL.ProductID = Prod.ID " & vbNewLine
             ' The INNER JOIN drops lines for products with no ProdAltUOM row for their SOH unit,
             ' so those lines get no adjustment.
@@ -1159,11 +1159,11 @@ Public Class clsStocktake
         Try
             Dim sSQLString As String = ""
             sSQLString = "SELECT ID, SnapshotNo FROM Stocktake WHERE "
-            sSQLString &= " StocktakeStatusID = " & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.EntryCompleted, ReturnTypes.ReturnAll)
+            sSQLString &= " StocktakeStatusID = " & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.EntryCompleted, ReturnTypes.NumField1)
             sSQLString &= " AND ID <> " & lExistStocktakeID
             Dim dtsExistStocktakes As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQLString)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsExistStocktakes)
-                Case DBConnector.TrueFalseErrorType.Errored
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return Nothing
                 Case DBConnector.TrueFalseErrorType.False
@@ -1358,7 +1358,7 @@ Public Class clsStocktake
             sSQLString &= " ) AS StocktakeLines ON StocktakeLines.WarehouseID = WMS_ProdWH.WarehouseID " & vbNewLine
             sSQLString &= " AND StocktakeLines.ProductID = WMS_ProdWH.ProductID " & vbNewLine & vbNewLine
 
-            sSQLString &= " UPDATE WMS_Package SET InStocktake = " & clsPackage.InStocktake_Enum.Yes & vbNewLine
+            sSQLString &= " UPDATE WMS_Package SET InStocktake = " & DBConnector.YesNoType.Yes & vbNewLine
             sSQLString &= " FROM StocktakeLine " & vbNewLine
             sSQLString &= " INNER JOIN WMS_Package ON WMS_Package.ID = StocktakeLine.PackageID " & vbNewLine
             sSQLString &= " WHERE StocktakeLine.PackageID > 0 AND StocktakeLine.StocktakeID = " & typStocktake.ID
@@ -1420,7 +1420,7 @@ Public Class clsStocktake
             sSQLString &= "   WHERE Stocktake.ID = " & lStocktakeID
             sSQLString &= " END " & vbNewLine
 
-            sSQLString &= " UPDATE WMS_Package SET InStocktake =" & clsPackage.InStocktake_Enum.No & vbNewLine
+            sSQLString &= " UPDATE WMS_Package SET InStocktake =" & DBConnector.YesNoType.No & vbNewLine
             sSQLString &= " FROM StocktakeLine " & vbNewLine
             sSQLString &= " INNER JOIN WMS_Package ON WMS_Package.ID = StocktakeLine.PackageID " & vbNewLine
             sSQLString &= " WHERE StocktakeLine.PackageID > 0 AND StocktakeLine.StocktakeID = " & lStocktakeID & vbNewLine & vbNewLine
@@ -1431,7 +1431,7 @@ Public Class clsStocktake
                 ' once in any one batch.
                 sSQLString &= "DECLARE @UpdatedRows AS TABLE(ID Bigint)" & vbNewLine
                 sSQLString &= "UPDATE CustomerOrder " & vbNewLine
-                sSQLString &= " SET NeedsReAllocationFlag = " & clsCustomerOrder.ReAllocate.Yes & vbNewLine
+                sSQLString &= " SET NeedsReAllocationFlag = " & DBConnector.YesNoType.Yes & vbNewLine
                 ' OUTPUT collects the IDs of the flagged orders so the queue entry below is
                 ' written only when something changed.
                 sSQLString &= " OUTPUT INSERTED.ID INTO @UpdatedRows " & vbNewLine
@@ -1448,9 +1448,9 @@ Public Class clsStocktake
                 sSQLString &= " AND StocktakeLines.ProductID = CustomerOrderLine.ProductID " & vbNewLine
                 ' Only orders on hold are flagged, plus confirmed orders when
                 ' ALLOCATE_CONFIRMED_ORDERS is Yes.
-                sSQLString &= " WHERE CustomerOrder.OperationalStatusID IN( " & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.CUSTOMER_ORDER_PHYSICAL_STATUS, clsCustomerOrder.Enum_PhysicalStatus.Orders_On_hold, ReturnTypes.ReturnAll) & vbNewLine
+                sSQLString &= " WHERE CustomerOrder.OperationalStatusID IN( " & clsParamVar.GetID(typConnection, clsParamName.CustomerOrderStatus, clsCustomerOrder.Enum_PhysicalStatus.Orders_On_hold, ReturnTypes.NumField1) & vbNewLine
                 If clsClientPreferences.GetClientPrefDefaultID("ALLOCATE_CONFIRMED_ORDERS", typConnection) = clsYesNoVar.Yes(typConnection) Then
-                    sSQLString &= ", " & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.CUSTOMER_ORDER_PHYSICAL_STATUS, clsCustomerOrder.Enum_PhysicalStatus.Confirmed, ReturnTypes.ReturnAll)
+                    sSQLString &= ", " & clsParamVar.GetID(typConnection, clsParamName.CustomerOrderStatus, clsCustomerOrder.Enum_PhysicalStatus.Confirmed, ReturnTypes.NumField1)
                 End If
                 sSQLString &= ") " & vbNewLine
 
@@ -1549,7 +1549,7 @@ Public Class clsStocktake
             With typConnection.dbcConnector
                 dtsExistRecord = .GetDataSet(sSQLString)
                 Select Case .DatasetIsEmpty(dtsExistRecord)
-                    Case DBConnector.TrueFalseErrorType.Errored
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), .GetErrorException(), MsgBoxStyle.Critical)
                     Case DBConnector.TrueFalseErrorType.False
                         BRowExist = CBool(dtsExistRecord.Tables(0).Rows(0).Item("TotalRecord") > 0)
@@ -1579,7 +1579,7 @@ Public Class clsStocktake
         Try
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dtsDataset)
-                    Case DBConnector.TrueFalseErrorType.Errored
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), .GetErrorException(), MsgBoxStyle.Critical)
                     Case DBConnector.TrueFalseErrorType.False
                         With dtsDataset.Tables(0).Rows(lRow)
@@ -1644,7 +1644,7 @@ Public Class clsStocktake
         Dim sSQLString As String = ""
         Try
             Dim lStatusID As Int64 = 0
-            lStatusID = clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, eStatus, ReturnTypes.ReturnAll)
+            lStatusID = clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStatus, ReturnTypes.NumField1)
 
             sSQLString = "UPDATE [Stocktake] SET [StocktakeStatusID] = " & lStatusID & " WHERE [ID] = " & lStocktakeID & sExtraCond & vbNewLine
         Catch ex As Exception
@@ -1667,7 +1667,7 @@ Public Class clsStocktake
             With typConnection.dbcConnector
                 Dim dtsExistRecord As System.Data.DataSet = .GetDataSet(sSQLString)
                 Select Case .DatasetIsEmpty(dtsExistRecord)
-                    Case DBConnector.TrueFalseErrorType.Errored
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), .GetErrorException(), MsgBoxStyle.Critical)
                     Case DBConnector.TrueFalseErrorType.False
                         If Val(dtsExistRecord.Tables(0).Rows(0).Item("Total").ToString) < 1 Then BRowExist = False
@@ -1689,7 +1689,7 @@ Public Class clsStocktake
 
             Dim dtsExistRecord As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQLString)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsExistRecord)
-                Case DBConnector.TrueFalseErrorType.Errored
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     typConnection.dbcConnector.ClearErrorException()
                     Return True
@@ -1721,9 +1721,9 @@ Public Class clsStocktake
             Select Case eStatus
                 Case eStocktakeStatus.Generated, eStocktakeStatus.CountSheetPrinted
                     'need not to release stock as stock will not be entered, allowed to revert from Updated or Printed -> Generated
-                    sRestricCond = " AND [StocktakeStatusID] NOT IN(" & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.CountCompleted, ReturnTypes.ReturnAll)
-                    sRestricCond &= "," & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.EntryCompleted, ReturnTypes.ReturnAll)
-                    sRestricCond &= "," & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.Updated, ReturnTypes.ReturnAll)
+                    sRestricCond = " AND [StocktakeStatusID] NOT IN(" & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.CountCompleted, ReturnTypes.NumField1)
+                    sRestricCond &= "," & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.EntryCompleted, ReturnTypes.NumField1)
+                    sRestricCond &= "," & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.Updated, ReturnTypes.NumField1)
                     sRestricCond &= ") "
                     ' A move back to Generated or CountSheetPrinted applies only when the
                     ' stocktake is not CountCompleted, EntryCompleted or Updated.
@@ -1738,17 +1738,17 @@ Public Class clsStocktake
                     If Val(typDefaults.GetValue(clsDefaultValueVar.DefaultVar.RELEASE_ON_UPDATE, clsDefaultValueVar.EnumReturnValue.DefaultValue)) _
                         <> clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, CType(6, ReturnTypes)) Then
                         'No need to release stock
-                        sSQLString &= " IF @PrevStatusID IN (" & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.Generated, ReturnTypes.ReturnAll)
+                        sSQLString &= " IF @PrevStatusID IN (" & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.Generated, ReturnTypes.NumField1)
                         ' GetSQL_ReleaseStock declares @UpdatedRows, so it can appear only once in
                         ' this batch.
-                        sSQLString &= ", " & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.CreatedTransCancelled, ReturnTypes.ReturnAll) & ")" & vbNewLine
+                        sSQLString &= ", " & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.CreatedTransCancelled, ReturnTypes.NumField1) & ")" & vbNewLine
                         sSQLString &= " BEGIN " & vbNewLine
                         sSQLString &= GetSQL_ReleaseStock(lStocktakeID, typConnection) & vbNewLine
                         sSQLString &= " END " & vbNewLine
                     End If
 
                     ' An Updated stocktake cannot move back to CountCompleted or EntryCompleted.
-                    sRestricCond = " AND [StocktakeStatusID] <> " & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.Updated, ReturnTypes.ReturnAll)
+                    sRestricCond = " AND [StocktakeStatusID] <> " & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.Updated, ReturnTypes.NumField1)
                     sSQLString &= GetSQL_UpdateStocktakeStatusID(lStocktakeID, eStatus, typConnection, sRestricCond) & vbNewLine
 
                     ' Precounted lines take their system quantity as the count, so they post no
@@ -1764,7 +1764,7 @@ Public Class clsStocktake
                         sSQLString &= GetSQL_ReleaseStock(lStocktakeID, typConnection) & vbNewLine
                     End If
                     ' Updated can be reached only from EntryCompleted.
-                    sRestricCond = " AND [StocktakeStatusID] = " & clsParamVar.GetID(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, clsParamVar.STOCKTAKE_STATUS.EntryCompleted, ReturnTypes.ReturnAll)
+                    sRestricCond = " AND [StocktakeStatusID] = " & clsParamVar.GetID(typConnection, clsParamName.StocktakeStatus, eStocktakeStatus.EntryCompleted, ReturnTypes.NumField1)
                     sSQLString &= GetSQL_UpdateStocktakeStatusID(lStocktakeID, eStatus, typConnection, sRestricCond)
 
             End Select
@@ -1801,7 +1801,7 @@ Public Class clsStocktake
     Public Shared Function UpdateStocktakeStatus(ByVal lStocktakeID As Int64, ByVal lStatusID As Int64, ByVal typConnection As clsConnectionVars) As Boolean
         Dim bOK As Boolean = False
         Try
-            bOK = UpdateStocktakeStatusWithStatusEnum(lStocktakeID, clsParamVar.GetEnum(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, lStatusID, ReturnTypes.ReturnAll), typConnection)
+            bOK = UpdateStocktakeStatusWithStatusEnum(lStocktakeID, clsParamVar.GetEnum(typConnection, clsParamName.StocktakeStatus, lStatusID, ReturnTypes.NumField1), typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), ex, MsgBoxStyle.Critical)
         End Try
@@ -1837,7 +1837,7 @@ Public Class clsStocktake
                     sSQLString &= " AND ReservedQty <> 0 "
                     dtsExistRecord = typConnection.dbcConnector.GetDataSet(sSQLString)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsExistRecord)
-                        Case DBConnector.TrueFalseErrorType.Errored
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                             bOK = False
                         Case DBConnector.TrueFalseErrorType.True
@@ -1906,7 +1906,7 @@ Public Class clsStocktake
                         sSQLString &= " AND ReservedQty <> 0 "
                         dtsExistRecord = typConnection.dbcConnector.GetDataSet(sSQLString)
                         Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsExistRecord)
-                            Case DBConnector.TrueFalseErrorType.Errored
+                            Case DBConnector.TrueFalseErrorType.Error
                                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                                 bOK = False
                             Case DBConnector.TrueFalseErrorType.True
@@ -1949,7 +1949,7 @@ Public Class clsStocktake
                 sSQLString &= " AND ReservedQty <> 0 "
                 Dim dtsExistRecord As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSQLString)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsExistRecord)
-                    Case DBConnector.TrueFalseErrorType.Errored
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                         Return False
                     Case DBConnector.TrueFalseErrorType.True
@@ -2020,13 +2020,13 @@ Public Class clsStocktake
 
 
                 'Release Stock Reservations From Previous Status
-                Select Case clsParamVar.GetEnum(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, typStocktake._PrevStocktakeStatusID, ReturnTypes.ReturnAll)
+                Select Case clsParamVar.GetEnum(typConnection, clsParamName.StocktakeStatus, typStocktake._PrevStocktakeStatusID, ReturnTypes.NumField1)
                     ' This follows the same rule as GetSQL_UpdateStocktakeStatusWithStatusEnum.
                     ' _PrevStocktakeStatusID is the status loaded from the database, so only a
                     ' real transition from a holding status releases stock.
-                    Case clsParamVar.STOCKTAKE_STATUS.Generated, clsParamVar.STOCKTAKE_STATUS.CreatedTransCancelled
-                        Select Case clsParamVar.GetEnum(typConnection, clsParamVar.AvailableParams.STOCKTAKE_STATUS, typStocktake.StocktakeStatusID, ReturnTypes.ReturnAll)
-                            Case clsParamVar.STOCKTAKE_STATUS.CountCompleted, clsParamVar.STOCKTAKE_STATUS.EntryCompleted
+                    Case eStocktakeStatus.Generated, eStocktakeStatus.CreatedTransCancelled
+                        Select Case clsParamVar.GetEnum(typConnection, clsParamName.StocktakeStatus, typStocktake.StocktakeStatusID, ReturnTypes.NumField1)
+                            Case eStocktakeStatus.CountCompleted, eStocktakeStatus.EntryCompleted
                                 Dim typDefaults As New clsDefaultValueVar(typConnection, "STOCKTAKE")
                                 If Val(typDefaults.GetValue(clsDefaultValueVar.DefaultVar.RELEASE_ON_UPDATE, clsDefaultValueVar.EnumReturnValue.DefaultValue)) _
                                 <> clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, CType(6, ReturnTypes)) Then
@@ -2461,7 +2461,7 @@ Public Class clsStocktake
             clsStocktakeProduct.GetStocktakeProducts(typStocktake, typConnection)
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dtsDataset)
-                    Case DBConnector.TrueFalseErrorType.Errored
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), .GetErrorException(), MsgBoxStyle.Critical)
                     Case DBConnector.TrueFalseErrorType.False
                         With dtsDataset.Tables(0).Rows(0)
@@ -2504,7 +2504,7 @@ Public Class clsStocktake
                 sSQLString = "SELECT SingleBinProduct FROM WMS_Warehouse WHERE ID = " & typStocktake.WarehouseID
                 dtsDataset = typConnection.dbcConnector.GetDataSet(sSQLString)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                    Case DBConnector.TrueFalseErrorType.Errored
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Case DBConnector.TrueFalseErrorType.False
                         If dtsDataset.Tables(0).Rows(0).Item("SingleBinProduct") = DBConnector.YesNoType.Yes Then
@@ -2828,7 +2828,7 @@ Public Class clsStocktake
 
 
             Dim sql As String = ""
-            If eSearch <> eSearchField.SearchByID Then
+            If eSearch <> eSearchField.ID Then
                 ' TOP 2 is enough to tell one match from several.
                 sql &= " SELECT TOP 2 * FROM ("
             End If
@@ -2839,13 +2839,13 @@ Public Class clsStocktake
             sql &= ", [PrincipalID] "
             sql &= " FROM "
             sql &= "   [Stocktake] "
-            If eSearch = eSearchField.SearchByID Then
+            If eSearch = eSearchField.ID Then
                 sql &= " WHERE [Stocktake].[ID] = " & lID
             Else
                 sql &= " ) As [Stocktake] "
                 sql &= " WHERE "
                 Select Case eSearch
-                    Case eSearchField.SearchByCode
+                    Case eSearchField.Code
                         sql &= " [SnapshotNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 End Select
                 ' Only a numeric sSearch2 filters by principal. With sSearch1 "0" any stocktake
@@ -2860,7 +2860,7 @@ Public Class clsStocktake
             End If
             Dim dtsSnapshot As System.Data.DataSet = chlHandler.DatabaseObject.GetDataSet(sql)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsSnapshot)
-                Case DBConnector.TrueFalseErrorType.Errored
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False
@@ -2897,7 +2897,7 @@ Public Class clsStocktake
 
             Dim dtsStock As System.Data.DataSet = typConnection.dbcConnector.GetDataSet(sSqlString)
             Select Case typConnection.chlHandler.DatabaseObject.DatasetIsEmpty(dtsStock)
-                Case DBConnector.TrueFalseErrorType.Errored
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False
@@ -2934,7 +2934,7 @@ Public Class clsStocktake
 
             dtsStock = typConnection.dbcConnector.GetDataSet(sSqlString)
             Select Case typConnection.chlHandler.DatabaseObject.DatasetIsEmpty(dtsStock)
-                Case DBConnector.TrueFalseErrorType.Errored
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return ""
                 Case DBConnector.TrueFalseErrorType.False
@@ -2970,7 +2970,7 @@ Public Class clsStocktake
 
             dtsStock = typConnection.dbcConnector.GetDataSet(sSqlString)
             Select Case typConnection.chlHandler.DatabaseObject.DatasetIsEmpty(dtsStock)
-                Case DBConnector.TrueFalseErrorType.Errored
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name(), typConnection.chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return ""
                 Case DBConnector.TrueFalseErrorType.False

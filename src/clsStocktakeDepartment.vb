@@ -17,7 +17,7 @@ Public Class clsStocktakeDepartment
         Dim typStocktakeDepartmentList As New List(Of cls_StocktakeDepartment)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Occurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                         typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.[False]

@@ -33,10 +33,10 @@ Public Class clsStorageCharge
             ' DatasetIsEmpty has three outcomes. On empty, the new object is returned untouched
             ' with its default field values.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     'Do nothing
 
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow must be a valid row index. If it is out of range, the exception is
                     ' caught and a blank object is still returned.
                     dtrRow = dtsDataset.Tables(0).Rows(lRow)
@@ -61,7 +61,7 @@ Public Class clsStorageCharge
 
                     dtrRow = Nothing
 
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     'Error has occured
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -152,13 +152,13 @@ Public Class clsStorageCharge
                 sSQLCmd = "SELECT StorageChargeNo FROM WMS_StorageCharge WHERE ID = " & typWMS_StorageCharge.ID
                 Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQLCmd)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                    Case DBConnector.TrueFalseErrorType.ErrorValue
+                    Case DBConnector.TrueFalseErrorType.Error
                         bReturn = False
                     ' If the row is not found, bReturn stays True and StorageChargeNo is left
                     ' unchanged.
-                    Case DBConnector.TrueFalseErrorType.TrueValue
+                    Case DBConnector.TrueFalseErrorType.True
 
-                    Case DBConnector.TrueFalseErrorType.FalseValue
+                    Case DBConnector.TrueFalseErrorType.False
                         typWMS_StorageCharge.StorageChargeNo = dsData.Tables(0).Rows(0).Item("StorageChargeNo").ToString
                 End Select
             End If
@@ -404,11 +404,11 @@ Public Class clsStorageCharge
             dtsData = typConnection.dbcConnector.GetDataSet(sSQLCmd)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     If Not IsDBNull(dtsData.Tables(0).Rows(0).Item("EndDate")) Then
                         dtmReturn = dtsData.Tables(0).Rows(0).Item("EndDate")
                     End If
@@ -453,12 +453,12 @@ Public Class clsStorageCharge
             dtsData = chlHandler.DatabaseObject.GetDataSet(sSQLCmd)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     ' An ambiguous match returns False and leaves lID and sCode as they were.
                     If dtsData.Tables(0).Rows.Count > 1 Then Return False
                     ' lID and sCode are ByRef, so on success the caller's values are replaced with

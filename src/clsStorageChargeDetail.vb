@@ -496,7 +496,7 @@ Public Class clsStorageChargeDetail
             Dim sName As String = ""
 
             'PricingDef
-            lStorageChargeID = Val(objPricingCodeInformation.GetData("ST", ManageParameters.ReturnTypes.lngPrimary).ToString)
+            lStorageChargeID = Val(objPricingCodeInformation.GetData("ST", ManageParameters.ReturnTypes.ID).ToString)
             ' Holds the principal's debtor ID from GetDebtorID. It fills %DebtorID%.
             lStorageChargePricingCodeID = clsPrincipal.GetDebtorID(lPrincipalID, typConnection)
 
@@ -564,8 +564,8 @@ Public Class clsStorageChargeDetail
             Dim sName As String = ""
 
             'PricingDef
-            lStorageChargeIDUsingPallets = Val(objPricingCodeInformation.GetData("STP", ManageParameters.ReturnTypes.lngPrimary).ToString)
-            lStorageChargeID = Val(objPricingCodeInformation.GetData("ST", ManageParameters.ReturnTypes.lngPrimary).ToString)
+            lStorageChargeIDUsingPallets = Val(objPricingCodeInformation.GetData("STP", ManageParameters.ReturnTypes.ID).ToString)
+            lStorageChargeID = Val(objPricingCodeInformation.GetData("ST", ManageParameters.ReturnTypes.ID).ToString)
             lStorageChargePricingCodeID = clsPrincipal.GetDebtorID(lPrincipalID, typConnection)
 
             If bWeekly Then

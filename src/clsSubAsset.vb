@@ -8,7 +8,7 @@ Public Class clsSubAsset
 		Dim aSubAsset As New cls_AMS_SubAsset
 		Try
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.FalseValue
+				Case DBConnector.TrueFalseErrorType.False
 					With dtsDataset.Tables(0).Rows(iRow)
 						aSubAsset.ID = .Item("ID")
 						aSubAsset.ParentID = .Item("ParentID")
@@ -20,7 +20,7 @@ Public Class clsSubAsset
 						If IsDBNull(.Item("RemovedDate")) = False Then aSubAsset.RemovedDate = .Item("RemovedDate")
 						aSubAsset.Active = .Item("Active")
 					End With
-				Case DBConnector.TrueFalseErrorType.ErrorValue
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
 			End Select
 		Catch ex As Exception
@@ -99,7 +99,7 @@ Public Class clsSubAsset
 			' Now() is the local time of this machine, not the database server. RemovedDate stays
 			' at Date.MinValue.
 			aSubAsset.AddedDate = Now()
-			aSubAsset.Active = DBConnector.YesNoType.fYES
+			aSubAsset.Active = DBConnector.YesNoType.Yes
 
 			' The number is computed and inserted in one batch, so it is generated in the same
 			' statement that uses it. Values longer than 20 characters are cut to 20 when assigned
@@ -225,10 +225,10 @@ Public Class clsSubAsset
 			sSQL = " UPDATE [AMS_SubAsset] "
 			sSQL = sSQL & " SET "
 			sSQL = sSQL & "  [RemovedDate] = " & typConnection.dbcConnector.Date2SQL(Now())
-			sSQL = sSQL & ", [Active] = " & DBConnector.YesNoType.fNO
+			sSQL = sSQL & ", [Active] = " & DBConnector.YesNoType.No
 			sSQL = sSQL & " WHERE ParentID = " & lParentID
 			sSQL = sSQL & " AND   AssetID = " & lAssetID
-			sSQL = sSQL & " AND   Active = " & DBConnector.YesNoType.fYES
+			sSQL = sSQL & " AND   Active = " & DBConnector.YesNoType.Yes
 		Catch ex As Exception
 			sSQL = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod.Name & "'"
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, vbCritical)
@@ -330,12 +330,12 @@ Public Class clsSubAsset
 
             Dim sCondition As String = ""
             sCondition = sCondition & " WHERE ParentID = " & lParentID
-            sCondition = sCondition & " AND   Active = " & DBConnector.YesNoType.fYES
+            sCondition = sCondition & " AND   Active = " & DBConnector.YesNoType.Yes
             sSQL = GetSQL_SubAsset(typConnection, sCondition)
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     For iRow As Integer = 0 To dsData.Tables(0).Rows.Count - 1 Step 1
                         With dsData.Tables(0).Rows(iRow)
                             ' Val parses to Double, which is then narrowed to Long when added.
@@ -343,7 +343,7 @@ Public Class clsSubAsset
                         End With
                     Next
 
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
             End Select
         Catch ex As Exception
@@ -362,14 +362,14 @@ Public Class clsSubAsset
 
             Dim sCondition As String = ""
             sCondition = sCondition & " WHERE ParentID = " & lParentID
-            sCondition = sCondition & " AND   Active = " & DBConnector.YesNoType.fYES
+            sCondition = sCondition & " AND   Active = " & DBConnector.YesNoType.Yes
             sSQL = GetSQL_SubAsset(typConnection, sCondition)
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
                     ' A query error is reported and treated as "has sub-assets". Only an exception
                     ' returns False together with an error.
@@ -394,6 +394,6 @@ Public Class cls_AMS_SubAsset
 	Public SubAssetNo As String = ""
 	Public AddedDate As Date
 	Public RemovedDate As Date
-	Public Active As DBConnector.YesNoType = DBConnector.YesNoType.fYES
+	Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 
 End Class

@@ -66,7 +66,7 @@ Public Class clsSubLicensing
 
 				Case DBConnector.TrueFalseErrorType.False
 					' dataset empty - do nothing
-				Case DBConnector.TrueFalseErrorType.Error_
+				Case DBConnector.TrueFalseErrorType.Error
 					' Manage Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End Select

@@ -107,14 +107,14 @@ Public Class clsSubcontractor
             Dim dstDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                                  typConnection.dbcConnector.GetErrorException, _
                                                  MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.IsNotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case DBConnector.TrueFalseErrorType.IsEmpty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -141,14 +141,14 @@ Public Class clsSubcontractor
             Dim dstDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                                  typConnection.dbcConnector.GetErrorException, _
                                                  MsgBoxStyle.Critical)
                     Return 0
-                Case DBConnector.TrueFalseErrorType.IsNotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     Return dstDataset.Tables(0).Rows(0).Item("ID")
-                Case DBConnector.TrueFalseErrorType.IsEmpty
+                Case DBConnector.TrueFalseErrorType.True
                     Return 0
             End Select
         Catch ex As Exception
@@ -170,11 +170,11 @@ Public Class clsSubcontractor
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                                  typConnection.dbcConnector.GetErrorException, _
                                                  MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.IsNotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     Dim dtrDataRow As DataRow = dstDataset.Tables(0).Rows(lRow)
                     ' These columns are read without an IsDBNull check, so they must not be null
                     ' in the table.
@@ -223,11 +223,11 @@ Public Class clsSubcontractor
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                                  typConnection.dbcConnector.GetErrorException, _
                                                  MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.IsNotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     Dim lstTMS_Subcontractors As New List(Of cls_TMS_Subcontractor)
                     For Each dtrDataRow As DataRow In dstDataset.Tables(0).Rows
                         Dim typTMS_Subcontractor As New cls_TMS_Subcontractor
@@ -491,14 +491,14 @@ Public Class clsSubcontractor
             dstDataset = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _
                                                  chlHandler.DatabaseObject.GetErrorException, _
                                                  MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.IsEmpty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.IsNotEmpty
+                Case DBConnector.TrueFalseErrorType.False
                     ' Two rows means the code or name is ambiguous. False is returned and lID,
                     ' sCode and sDescription keep the values the caller passed in.
                     If dstDataset.Tables(0).Rows.Count > 1 Then

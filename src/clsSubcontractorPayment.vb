@@ -202,7 +202,7 @@ Public Class clsSubcontractorPayment
         Try
             ' Val gives 0 for a parameter value it cannot parse, and StatusID would then be
             ' set to 0.
-            Dim lCancelledStatusID As Long = CLng(Val(clsSubcontractorPaymentStatusVar.GetValue(eSubcontractorPaymentStatus.Cancelled, ManageParameters.ReturnTypes.enuID, typConnection)))
+            Dim lCancelledStatusID As Long = CLng(Val(clsSubcontractorPaymentStatusVar.GetValue(eSubcontractorPaymentStatus.Cancelled, ManageParameters.ReturnTypes.ID, typConnection)))
 
             strSQL &= " UPDATE [SubcontractorPaymentHeader] "
             strSQL &= " SET [StatusID] = " & lCancelledStatusID
@@ -270,7 +270,7 @@ Public Class clsSubcontractorPaymentDetail
             tfeReturn = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
             Select Case tfeReturn
-                Case TrueFalseErrorType.FALSE
+                Case TrueFalseErrorType.False
                     Dim dtrRow As DataRow
 
                     dtrRow = dtsDataset.Tables(0).Rows(lRow)
@@ -293,12 +293,12 @@ Public Class clsSubcontractorPaymentDetail
                         .LineTotalCost = dtrRow("LineTotalCost").ToString
 
                         ' Any non-zero Override value counts as YES.
-                        If CBool(dtrRow("Override")) Then .Override = YesNoType.YES Else .Override = YesNoType.NO
+                        If CBool(dtrRow("Override")) Then .Override = YesNoType.Yes Else .Override = YesNoType.No
                     End With
 
-                Case TrueFalseErrorType.NOTHINGFOUND
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.ERRORENCOUNTERED
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

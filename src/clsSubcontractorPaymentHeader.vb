@@ -23,7 +23,7 @@ Public Class clsSubcontractorPaymentHeader
 			' Only a non-empty dataset is read. An empty one falls through with no error
 			' raised and returns the blank instance.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.False_
+				Case TrueFalseErrorType.False
 					' An lRow past the last row throws here. The catch reports it and the
 					' blank instance is returned.
 					With dtsDataset.Tables(0).Rows(lRow)
@@ -62,7 +62,7 @@ Public Class clsSubcontractorPaymentHeader
 
 					End With
 
-				Case TrueFalseErrorType.Error_
+				Case TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End Select
 

@@ -23,8 +23,8 @@ Public Class clsSubcontractorVar
             _typConnection = typConnection
 
             LoadData(_typConnection)
-            lWorkingTypeID_Delivery = Val(GetWorkingType(eSubcontractorWorkingType.Delivery, ReturnTypes.FieldToReturnID))
-            lWorkingTypeID_Pickup = Val(GetWorkingType(eSubcontractorWorkingType.Pickup, ReturnTypes.FieldToReturnID))
+            lWorkingTypeID_Delivery = Val(GetWorkingType(eSubcontractorWorkingType.Delivery, ReturnTypes.ID))
+            lWorkingTypeID_Pickup = Val(GetWorkingType(eSubcontractorWorkingType.Pickup, ReturnTypes.ID))
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -55,23 +55,23 @@ Public Class clsSubcontractorVar
                 ' Zero matching rows and several matching rows both return an empty string.
                 If .Count = 1 Then
                     Select Case CType(eReturnField, ManageParameters.ReturnTypes)
-                        Case ReturnTypes.FieldToReturnDescription : sResult = .Item(0)("Description").ToString
-                        Case ReturnTypes.FieldToReturnID : sResult = .Item(0)("ID").ToString
-                        Case ReturnTypes.FieldToReturnNumField1 : sResult = .Item(0)("NumField1").ToString
-                        Case ReturnTypes.FieldToReturnNumField2 : sResult = .Item(0)("NumField2").ToString
-                        Case ReturnTypes.FieldToReturnNumField3 : sResult = .Item(0)("NumField3").ToString
-                        Case ReturnTypes.FieldToReturnNumField4 : sResult = .Item(0)("NumField4").ToString
-                        Case ReturnTypes.FieldToReturnNumField5 : sResult = .Item(0)("NumField5").ToString
-                        Case ReturnTypes.FieldToReturnFlagField1 : sResult = .Item(0)("FlagField1").ToString
-                        Case ReturnTypes.FieldToReturnFlagField2 : sResult = .Item(0)("FlagField2").ToString
-                        Case ReturnTypes.FieldToReturnFlagField3 : sResult = .Item(0)("FlagField3").ToString
-                        Case ReturnTypes.FieldToReturnFlagField4 : sResult = .Item(0)("FlagField4").ToString
-                        Case ReturnTypes.FieldToReturnFlagField5 : sResult = .Item(0)("FlagField5").ToString
-                        Case ReturnTypes.FieldToReturnTextField1 : sResult = .Item(0)("TextField1").ToString
-                        Case ReturnTypes.FieldToReturnTextField2 : sResult = .Item(0)("TextField2").ToString
-                        Case ReturnTypes.FieldToReturnTextField3 : sResult = .Item(0)("TextField3").ToString
-                        Case ReturnTypes.FieldToReturnTextField4 : sResult = .Item(0)("TextField4").ToString
-                        Case ReturnTypes.FieldToReturnTextField5 : sResult = .Item(0)("TextField5").ToString
+                        Case ReturnTypes.Description : sResult = .Item(0)("Description").ToString
+                        Case ReturnTypes.ID : sResult = .Item(0)("ID").ToString
+                        Case ReturnTypes.NumField1 : sResult = .Item(0)("NumField1").ToString
+                        Case ReturnTypes.NumField2 : sResult = .Item(0)("NumField2").ToString
+                        Case ReturnTypes.NumField3 : sResult = .Item(0)("NumField3").ToString
+                        Case ReturnTypes.NumField4 : sResult = .Item(0)("NumField4").ToString
+                        Case ReturnTypes.NumField5 : sResult = .Item(0)("NumField5").ToString
+                        Case ReturnTypes.FlagField1 : sResult = .Item(0)("FlagField1").ToString
+                        Case ReturnTypes.FlagField2 : sResult = .Item(0)("FlagField2").ToString
+                        Case ReturnTypes.FlagField3 : sResult = .Item(0)("FlagField3").ToString
+                        Case ReturnTypes.FlagField4 : sResult = .Item(0)("FlagField4").ToString
+                        Case ReturnTypes.FlagField5 : sResult = .Item(0)("FlagField5").ToString
+                        Case ReturnTypes.TextField1 : sResult = .Item(0)("TextField1").ToString
+                        Case ReturnTypes.TextField2 : sResult = .Item(0)("TextField2").ToString
+                        Case ReturnTypes.TextField3 : sResult = .Item(0)("TextField3").ToString
+                        Case ReturnTypes.TextField4 : sResult = .Item(0)("TextField4").ToString
+                        Case ReturnTypes.TextField5 : sResult = .Item(0)("TextField5").ToString
                     End Select
                 End If
             End With

@@ -4,12 +4,12 @@ Public Class clsSupportActivityHistory
         Dim typSupportActivityHistory As New cls_SupportActivityHistory
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 ' No matching row is not an error: the new, unfilled object is returned, and
                 ' callers cannot tell it apart from a failed read.
-                Case DBConnector.TrueFalseErrorType.NoneRecord
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     Dim drData As DataRow
                     ' Only the row at iRow is read; it must exist in the first table or the lookup
                     ' throws, the catch reports it, and a partly filled object is returned.

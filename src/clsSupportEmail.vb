@@ -33,10 +33,10 @@ Public Class clsSupportEmail
             sSQL = Get_SQL_SupportNotesAndTasks(typConnection)
             dsIssues = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            ' TrueState is handled as a failure and reports the connector's last exception; None
+            ' Error reports the connector's last exception; True
             ' means no rows and counts as success.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsIssues)
-                Case DBConnector.TrueFalseErrorType.TrueState
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False
@@ -139,7 +139,7 @@ Public Class clsSupportEmail
                     End Using
 
 
-                Case DBConnector.TrueFalseErrorType.None
+                Case DBConnector.TrueFalseErrorType.True
                     'No contracts to process
                     blnResult = True
                     Return blnResult
@@ -270,9 +270,9 @@ Public Class clsSupportEmail
 
             ' EMAIL_SETUP is looked up by the EMAILING_TYPE code, so changing that parameter
             ' changes the server and both default addresses.
-            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.CodeIndex, ManageParameters.ReturnTypes.ShortDescription, False)
+            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.ID, ManageParameters.ReturnTypes.NumField1, False)
 
-            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.CodeIndex, lngEmailType)
+            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lngEmailType)
                 ' Description is passed on as the default sender and TextField2 as the default
                 ' receiver, the same fields ShouldSendFromDefaultEmailAddress and
                 ' ShouldSendToDefaultEmailAddress read.
@@ -395,7 +395,7 @@ Public Class clsSupportEmail
 
             ' The CC list is the default sender joined with the assignee's email by ";", so an
             ' assignee without an email leaves a trailing ";".
-            blnResult = New clsMail(sMailServer).SendMail(sEmailSubject, sEmailBody, sSupportEmailSender, sSupportEmailAddress, sEmailSender_Default & ";" & sEmailSender_CCTask, "", True, Nothing)
+            blnResult = New CentralHandlerLibrary.clsMail(sMailServer).SendMail(sEmailSubject, sEmailBody, sSupportEmailSender, sSupportEmailAddress, sEmailSender_Default & ";" & sEmailSender_CCTask, "", True, Nothing)
 
 
         Catch ex As Exception
@@ -426,9 +426,9 @@ Public Class clsSupportEmail
             typUserInfo = ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID)
 
             'Default to support email address
-            lngEmailType = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.CodeIndex, ManageParameters.ReturnTypes.ShortDescription, False)
+            lngEmailType = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.ID, ManageParameters.ReturnTypes.NumField1, False)
 
-            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.CodeIndex, lngEmailType)
+            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lngEmailType)
                 sMailServer = .TextField1
             End With
 
@@ -479,9 +479,9 @@ Public Class clsSupportEmail
         ShouldSendToDefaultEmailAddress = ""
         Try
             Dim sEmailAddress_Default As String = ""
-            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.CodeIndex, ManageParameters.ReturnTypes.ShortDescription, False)
+            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.ID, ManageParameters.ReturnTypes.NumField1, False)
 
-            sEmailAddress_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.CodeIndex, lngEmailType).TextField2
+            sEmailAddress_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lngEmailType).TextField2
             Dim sUserEmailAddress As String = typUser.Email
             If typConnection.chlHandler.MLMsg_Handler(typConnection.chlHandler.GetMLMessage("frmSupport_8", New String() {sEmailAddress_Default}), MsgBoxStyle.Question + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 ShouldSendToDefaultEmailAddress = sEmailAddress_Default
@@ -500,9 +500,9 @@ Public Class clsSupportEmail
         ShouldSendFromDefaultEmailAddress = ""
         Try
             Dim sSupportMail_Default As String = ""
-            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.CodeIndex, ManageParameters.ReturnTypes.ShortDescription, False)
+            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.ID, ManageParameters.ReturnTypes.NumField1, False)
 
-            sSupportMail_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.CodeIndex, lngEmailType).Description
+            sSupportMail_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lngEmailType).Description
             'Prompt user to send email from system default email address as intended sender email address is unavailable
             Dim sUserEmailAddress As String = typUser.Email
             If typConnection.chlHandler.MLMsg_Handler(typConnection.chlHandler.GetMLMessage("frmSupport_7", New String() {sSupportMail_Default}), MsgBoxStyle.Question + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then

@@ -13,7 +13,7 @@ Public Class clsSupportFollowUpHistory
    dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
    '__ Check if dataset is empty -> handle sql errors
-   If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Err Then
+   If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error Then
     ' Errors are reported, but the dataset is still returned to the caller.
     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
    End If
@@ -32,9 +32,9 @@ Public Class clsSupportFollowUpHistory
   Try
    ' For an empty dataset, a new object with default values is returned.
    Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-    Case DBConnector.TrueFalseErrorType.Err
+    Case DBConnector.TrueFalseErrorType.Error
      typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-    Case DBConnector.TrueFalseErrorType.No
+    Case DBConnector.TrueFalseErrorType.False
      ' lRow must be below the table's row count. An out-of-range row, or a NULL in one of the
      ' columns not checked below, is caught and returns a partly filled object.
      With dtsDataset.Tables(0).Rows(lRow)

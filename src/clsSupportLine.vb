@@ -39,7 +39,7 @@ Public Class clsSupportLine
 
             ' An ERROR_RETURN is reported but does not stop the method. The data set is still
             ' defaulted and returned to the caller.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = ERROR_RETURN Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException,
                                                          MsgBoxStyle.Critical)
@@ -76,7 +76,7 @@ Public Class clsSupportLine
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dtsDataset)
 
-                    Case DATASET_NOT_EMPTY
+                    Case TrueFalseErrorType.False
                         ''take the given row
                         With dtsDataset.Tables(0).Rows(lRow)
 
@@ -100,8 +100,8 @@ Public Class clsSupportLine
                         End With
                     ' An empty data set is not an error, and the untouched default object is
                     ' returned.
-                    Case NO_DATA_LEFT
-                    Case SQL_ERROR
+                    Case TrueFalseErrorType.True
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                                  .GetErrorException,
                                                                  MsgBoxStyle.Critical)

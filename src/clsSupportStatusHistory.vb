@@ -28,7 +28,7 @@ Public Class clsSupportStatusHistory
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSql)
 
             ' An ERROR_RETURN is reported, but the data set is still defaulted and returned.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = ERROR_RETURN Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException,
                                                          MsgBoxStyle.Critical)
@@ -58,7 +58,7 @@ Public Class clsSupportStatusHistory
             With typConnection.dbcConnector
                 Select Case .DatasetIsEmpty(dtsDataset)
 
-                    Case DATASET_NOT_EMPTY
+                    Case TrueFalseErrorType.False
                         ''take the given row
                         With dtsDataset.Tables(0).Rows(lRow)
 
@@ -71,8 +71,8 @@ Public Class clsSupportStatusHistory
                             typSupportStatusHistory.StatusChangedByID = CLng(.Item("StatusChangedByID"))
                             If Not IsDBNull(.Item("LastUpdated")) Then typSupportStatusHistory.LastUpdated = CDate(.Item("LastUpdated"))
                         End With
-                    Case NO_DATA_LEFT
-                    Case SQL_ERROR
+                    Case TrueFalseErrorType.True
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                                  .GetErrorException,
                                                                  MsgBoxStyle.Critical)

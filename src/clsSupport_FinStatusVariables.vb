@@ -1,3 +1,4 @@
+Imports ICS_Enums
 Public Class clsSupport_FinStatusVariables
     ''' <summary>
     ''' This view is shared by all callers, and each lookup overwrites its RowFilter.
@@ -33,12 +34,12 @@ Public Class clsSupport_FinStatusVariables
                 dtvDataview = typConnection.prmParameters.GetParamDataView("SUPPORT_FIN_STATUS", True, False)
                 ' Val turns the empty string GetStatus returns for a missing or duplicated status
                 ' into 0, so that status's ID stays 0.
-                lStatusID_Cancelled = Val(GetStatus(eSupportFinancialStatus.Cancelled, ManageParameters.ReturnTypes.ReturnID, typConnection))
-                lStatusID_Entered = Val(GetStatus(eSupportFinancialStatus.Entered, ManageParameters.ReturnTypes.ReturnID, typConnection))
-                lStatusID_Support = Val(GetStatus(eSupportFinancialStatus.Support, ManageParameters.ReturnTypes.ReturnID, typConnection))
-                lStatusID_Priced = Val(GetStatus(eSupportFinancialStatus.Priced, ManageParameters.ReturnTypes.ReturnID, typConnection))
-                lStatusID_ReadyToInvoice = Val(GetStatus(eSupportFinancialStatus.Ready_to_Invoice, ManageParameters.ReturnTypes.ReturnID, typConnection))
-                lStatusID_InvoicedCompleted = Val(GetStatus(eSupportFinancialStatus.Invoiced_Completed, ManageParameters.ReturnTypes.ReturnID, typConnection))
+                lStatusID_Cancelled = Val(GetStatus(eSupportFinancialStatus.Cancelled, ManageParameters.ReturnTypes.ID, typConnection))
+                lStatusID_Entered = Val(GetStatus(eSupportFinancialStatus.Entered, ManageParameters.ReturnTypes.ID, typConnection))
+                lStatusID_Support = Val(GetStatus(eSupportFinancialStatus.Support, ManageParameters.ReturnTypes.ID, typConnection))
+                lStatusID_Priced = Val(GetStatus(eSupportFinancialStatus.Priced, ManageParameters.ReturnTypes.ID, typConnection))
+                lStatusID_ReadyToInvoice = Val(GetStatus(eSupportFinancialStatus.Ready_to_Invoice, ManageParameters.ReturnTypes.ID, typConnection))
+                lStatusID_InvoicedCompleted = Val(GetStatus(eSupportFinancialStatus.Invoiced_Completed, ManageParameters.ReturnTypes.ID, typConnection))
             End If
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -70,40 +71,40 @@ Public Class clsSupport_FinStatusVariables
                 ' status both leave the result as an empty string.
                 If .Count = 1 Then
                     Select Case eReturnField
-                        Case ManageParameters.ReturnTypes.ReturnDescription
+                        Case ManageParameters.ReturnTypes.Description
                             strReturnType = .Item(0)("Description").ToString
 
-                        Case ManageParameters.ReturnTypes.ReturnID
+                        Case ManageParameters.ReturnTypes.ID
                             strReturnType = .Item(0)("ID").ToString
-                        Case ManageParameters.ReturnTypes.ReturnNumField1
+                        Case ManageParameters.ReturnTypes.NumField1
                             strReturnType = .Item(0)("NumField1").ToString
-                        Case ManageParameters.ReturnTypes.ReturnNumField2
+                        Case ManageParameters.ReturnTypes.NumField2
                             strReturnType = .Item(0)("NumField2").ToString
-                        Case ManageParameters.ReturnTypes.ReturnNumField3
+                        Case ManageParameters.ReturnTypes.NumField3
                             strReturnType = .Item(0)("NumField3").ToString
-                        Case ManageParameters.ReturnTypes.ReturnNumField4
+                        Case ManageParameters.ReturnTypes.NumField4
                             strReturnType = .Item(0)("NumField4").ToString
-                        Case ManageParameters.ReturnTypes.ReturnNumField5
+                        Case ManageParameters.ReturnTypes.NumField5
                             strReturnType = .Item(0)("NumField5").ToString
-                        Case ManageParameters.ReturnTypes.ReturnFlagField1
+                        Case ManageParameters.ReturnTypes.FlagField1
                             strReturnType = .Item(0)("FlagField1").ToString
-                        Case ManageParameters.ReturnTypes.ReturnFlagField2
+                        Case ManageParameters.ReturnTypes.FlagField2
                             strReturnType = .Item(0)("FlagField2").ToString
-                        Case ManageParameters.ReturnTypes.ReturnFlagField3
+                        Case ManageParameters.ReturnTypes.FlagField3
                             strReturnType = .Item(0)("FlagField3").ToString
-                        Case ManageParameters.ReturnTypes.ReturnFlagField4
+                        Case ManageParameters.ReturnTypes.FlagField4
                             strReturnType = .Item(0)("FlagField4").ToString
-                        Case ManageParameters.ReturnTypes.ReturnFlagField5
+                        Case ManageParameters.ReturnTypes.FlagField5
                             strReturnType = .Item(0)("FlagField5").ToString
-                        Case ManageParameters.ReturnTypes.ReturnTextField1
+                        Case ManageParameters.ReturnTypes.TextField1
                             strReturnType = .Item(0)("TextField1").ToString
-                        Case ManageParameters.ReturnTypes.ReturnTextField2
+                        Case ManageParameters.ReturnTypes.TextField2
                             strReturnType = .Item(0)("TextField2").ToString
-                        Case ManageParameters.ReturnTypes.ReturnTextField3
+                        Case ManageParameters.ReturnTypes.TextField3
                             strReturnType = .Item(0)("TextField3").ToString
-                        Case ManageParameters.ReturnTypes.ReturnTextField4
+                        Case ManageParameters.ReturnTypes.TextField4
                             strReturnType = .Item(0)("TextField4").ToString
-                        Case ManageParameters.ReturnTypes.ReturnTextField5
+                        Case ManageParameters.ReturnTypes.TextField5
                             strReturnType = .Item(0)("TextField5").ToString
 
                     End Select

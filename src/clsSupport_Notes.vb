@@ -70,7 +70,7 @@ Public Class clsSupport_Notes
     ''' one transaction, then sends the queued emails. It returns False if any step or the commit
     ''' fails, after rolling back and reporting.
     ''' </summary>
-    Public Shared Function UpdateSupport_Notes(ByVal typSupport_Notes As DBStructure.cls_Support_Notes, ByVal bFollowUpChanged As Boolean, ByVal bStatusChanged As Boolean, ByVal lstEmailsToSend As List(Of KeyValuePair(Of String, String)), ByVal typConnection As CentralHandlerLibrary.clsConnectionVars, Optional ByVal lstTasksToUpdate As List(Of Long) = Nothing) As Boolean
+    Public Shared Function UpdateSupport_Notes(ByVal typSupport_Notes As DBStructure.cls_Support_Notes, ByVal bFollowUpChanged As Boolean, ByVal bStatusChanged As Boolean, ByVal lstEmailsToSend As List(Of KeyValuePair(Of String, String)), ByVal typConnection As clsConnectionVars, Optional ByVal lstTasksToUpdate As List(Of Long) = Nothing) As Boolean
         Dim sSQL As String = ""
         Dim bTest As Boolean
 
@@ -204,7 +204,7 @@ Public Class clsSupport_Notes
                 ' row cannot be read, TxnNo keeps its previous value and the save still goes on.
                 dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
                 tfeTest = typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-                If tfeTest = TrueFalseErrorType.False_ Then
+                If tfeTest = TrueFalseErrorType.False Then
                     typSupport_Notes.TxnNo = dtsTemp.Tables(0).Rows(0).Item("TxnNo").ToString
                 End If
             End If
@@ -324,7 +324,7 @@ Public Class clsSupport_Notes
                     ' value 0. An empty result falls through and returns "".
                     Case False
                         GetSupportNo = dtsDataset.Tables(0).Rows(0).Item("TxnNo").ToString
-                    Case TrueFalseErrorType.Error_
+                    Case TrueFalseErrorType.Error
                         ' error
                         .chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
@@ -531,7 +531,7 @@ Public Class clsSupport_Notes
     ''' EnteredDate, CreatedDateTime and CreatedByUserID, plus EmailedToJira, which only
     ''' SetEmailedToJira changes.
     ''' </summary>
-    Public Shared Function GetSQL_Update_Support_Notes(ByVal typSupport_Notes As DBStructure.cls_Support_Notes, ByVal bDeclarePtrVariable As Boolean, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As String
+    Public Shared Function GetSQL_Update_Support_Notes(ByVal typSupport_Notes As DBStructure.cls_Support_Notes, ByVal bDeclarePtrVariable As Boolean, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL As String = ""
 
         Try
@@ -713,7 +713,7 @@ Public Class clsSupport_Notes
     ''' <summary>
     ''' This sets status, financial status, code and chargeable flag in one statement.
     ''' </summary>
-    Public Shared Function GetSQL_Update_SupportNoteChangeStatus(ByVal lSupportNoteID As Long, ByVal lStatusID As Long, ByVal lFinStatusID As Long, ByVal lCodeID As Long, ByVal bChargeableFlag As Boolean, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As String
+    Public Shared Function GetSQL_Update_SupportNoteChangeStatus(ByVal lSupportNoteID As Long, ByVal lStatusID As Long, ByVal lFinStatusID As Long, ByVal lCodeID As Long, ByVal bChargeableFlag As Boolean, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL As String = ""
 
         Try
@@ -751,7 +751,7 @@ Public Class clsSupport_Notes
     ''' This changes the financial status only while it still equals lExistStatusID. If another save
     ''' changed it first, no row matches and nothing is written.
     ''' </summary>
-    Public Shared Function GetSQL_Update_SupportNoteFinStatus(ByVal lSupportNoteID As Long, ByVal lStatusID As Long, ByVal lExistStatusID As Long, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As String
+    Public Shared Function GetSQL_Update_SupportNoteFinStatus(ByVal lSupportNoteID As Long, ByVal lStatusID As Long, ByVal lExistStatusID As Long, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL As String = ""
 
         Try
@@ -775,7 +775,7 @@ Public Class clsSupport_Notes
     ''' The same guard applies to the work status: the change is made only while StatusID still
     ''' equals lExistStatusID.
     ''' </summary>
-    Public Shared Function GetSQL_Update_SupportNoteStatus(ByVal lSupportNoteID As Long, ByVal lStatusID As Long, ByVal lExistStatusID As Long, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As String
+    Public Shared Function GetSQL_Update_SupportNoteStatus(ByVal lSupportNoteID As Long, ByVal lStatusID As Long, ByVal lExistStatusID As Long, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL As String = ""
 
         Try
@@ -817,7 +817,7 @@ Public Class clsSupport_Notes
     ''' <summary>
     ''' Only the first matching row is returned, and sSearchClause must start with WHERE.
     ''' </summary>
-    Public Shared Function GetSupport_Notes(ByVal sSearchClause As String, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As cls_Support_Notes
+    Public Shared Function GetSupport_Notes(ByVal sSearchClause As String, ByVal typConnection As clsConnectionVars) As cls_Support_Notes
         GetSupport_Notes = New cls_Support_Notes
         Try
 
@@ -835,7 +835,7 @@ Public Class clsSupport_Notes
     ''' This fills a note from row lRow. An empty dataset returns a new, empty note, and a read
     ''' error is reported as well.
     ''' </summary>
-    Public Shared Function Populate_Support_Notes(ByVal dtsDataset As DataSet, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars, Optional ByVal lRow As Long = 0) As cls_Support_Notes
+    Public Shared Function Populate_Support_Notes(ByVal dtsDataset As DataSet, ByVal typConnection As clsConnectionVars, Optional ByVal lRow As Long = 0) As cls_Support_Notes
         Populate_Support_Notes = New cls_Support_Notes
         With typConnection
             Try
@@ -904,7 +904,7 @@ Public Class clsSupport_Notes
                             If Not IsDBNull(.Item("OldFollowupDate")) Then Populate_Support_Notes._OldFollowupDate = .Item("OldFollowupDate")
                         End With
 
-                    Case TrueFalseErrorType.Error_
+                    Case TrueFalseErrorType.Error
                         ' error
                         .chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End Select
@@ -928,7 +928,7 @@ Public Class clsSupport_Notes
 
         GetDetails = False
     End Function
-    Public Shared Function GetActivityHistory(ByVal lSupportNoteID As Long, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars, Optional ByVal lActivityHistoryID As Long = 0) As DataSet
+    Public Shared Function GetActivityHistory(ByVal lSupportNoteID As Long, ByVal typConnection As clsConnectionVars, Optional ByVal lActivityHistoryID As Long = 0) As DataSet
         Dim sSQL As String = ""
         Dim tfeTest As DBConnector.TrueFalseErrorType
         Dim dtsTemp As DataSet
@@ -958,7 +958,7 @@ Public Class clsSupport_Notes
             '== Check if the Dataset is empty
             ' =================
             tfeTest = typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
-            If tfeTest = TrueFalseErrorType.Error_ Then
+            If tfeTest = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 ' After a read error the function ends with no return value, so the caller gets
@@ -996,7 +996,7 @@ Public Class clsSupport_Notes
     ''' <summary>
     ''' This prints the Support_Report layout, with %NotesID% in the report replaced by the note ID.
     ''' </summary>
-    Public Shared Sub Print(ByVal lNoteID As Long, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars)
+    Public Shared Sub Print(ByVal lNoteID As Long, ByVal typConnection As clsConnectionVars)
         Try
             Dim htbStringToReplace As Hashtable = New Hashtable
 
@@ -1012,7 +1012,7 @@ Public Class clsSupport_Notes
     End Sub
 
 
-    Public Shared Sub PrintSpecification(ByVal lNoteID As Long, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars)
+    Public Shared Sub PrintSpecification(ByVal lNoteID As Long, ByVal typConnection As clsConnectionVars)
         Try
             Dim htbStringToReplace As Hashtable = New Hashtable
 
@@ -1026,7 +1026,7 @@ Public Class clsSupport_Notes
         End Try
     End Sub
 
-    Public Shared Sub PrintQuote(ByVal lNoteID As Long, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars, Optional ByVal sQuoteType As String = "")
+    Public Shared Sub PrintQuote(ByVal lNoteID As Long, ByVal typConnection As clsConnectionVars, Optional ByVal sQuoteType As String = "")
         Try
             Dim sReport As String = ""
             Dim htbStringToReplace As Hashtable = New Hashtable
@@ -1078,7 +1078,7 @@ Public Class clsSupport_Notes
                     sReportedBy = dtsTemp.Tables(0).Rows(0).Item("ReportedBy")
                     lPriorityID = dtsTemp.Tables(0).Rows(0).Item("PriorityID")
                     sPriority = clsParamVar.GetValue(typConnection, "SUPPORT_PRIORITY", ReturnTypes.Code, lPriorityID, ReturnTypes.Description, False, False)
-                    lImportance = clsParamVar.GetValue(typConnection, "SUPPORT_PRIORITY", ReturnTypes.Code, lPriorityID, ReturnTypes.UniqueNumeric, False, False)
+                    lImportance = clsParamVar.GetValue(typConnection, "SUPPORT_PRIORITY", ReturnTypes.Code, lPriorityID, ReturnTypes.NumField1, False, False)
 
                 ' Both an empty result and a read error end here, before Outlook is started.
                 Case Else
@@ -1244,7 +1244,7 @@ Public Class clsSupport_Notes
             ' row, holding null, so the dataset is not empty.
             sSQL = " Select SUM(SL.Hours) AS EstHrs FROM SupportLine SL where SL.SupportNoteID = " & lNoteID & " AND SL.LineType = 0 "
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = TrueFalseErrorType.False_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = TrueFalseErrorType.False Then
                 ' "#,##0.##" keeps at most two decimals and drops trailing zeros. 1234.5 becomes
                 ' "1,234.5" and 3 becomes "3", with separators following the current culture.
                 sEsthrs = Format(dtsTemp.Tables(0).Rows(0).Item(0), "#,##0.##")
@@ -1350,7 +1350,7 @@ Public Class clsSupport_Notes
             End If
             sSQL = " Select SUM(SL.Hours) AS EstHrs FROM SupportLine SL where SL.SupportNoteID = " & lNoteID & " AND SL.LineType = 0 "
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = TrueFalseErrorType.False_ Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsTemp) = TrueFalseErrorType.False Then
                 sEsthrs = Format(dtsTemp.Tables(0).Rows(0).Item(0), "#,##0.##")
             End If
 
@@ -1495,7 +1495,7 @@ Public Class clsSupport_Notes
     ''' <summary>
     ''' bLive picks the live notification layout or the test one.
     ''' </summary>
-    Public Shared Sub PrintNotification(ByVal lNoteID As Long, ByVal bLive As Boolean, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars)
+    Public Shared Sub PrintNotification(ByVal lNoteID As Long, ByVal bLive As Boolean, ByVal typConnection As clsConnectionVars)
         Try
             Dim htbStringToReplace As Hashtable = New Hashtable
 
@@ -1633,7 +1633,7 @@ Public Class clsSupport_Notes
     ''' This runs a stored SQL statement, found by name in SQL_Statements, for one note. It returns
     ''' Nothing, after reporting, when the statement is missing or the read fails.
     ''' </summary>
-    Public Shared Function GetSupportFields(ByVal sFieldsGetFrom As String, ByVal lNoteID As Long, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As DataView
+    Public Shared Function GetSupportFields(ByVal sFieldsGetFrom As String, ByVal lNoteID As Long, ByVal typConnection As clsConnectionVars) As DataView
         Dim sSQL As String = ""
         Dim dvwTemp As DataView = Nothing
         Dim dvwStatement As DataView
@@ -1666,19 +1666,19 @@ Public Class clsSupport_Notes
             '== Check if the Dataset is empty
             ' =================
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dvwStatement.Table.DataSet)
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     GetSupportFields = dvwTemp
 
                     Exit Try
 
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     ' If Dataset is empty then error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, "SQL Statement for Support Note Printing not found.", MsgBoxStyle.Critical)
                     GetSupportFields = dvwTemp
                     Exit Try
 
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     ' if SQL Statement found then get it
                     sSQL = dvwStatement(0).Item("SQL_Statement").ToString
             End Select
@@ -1726,7 +1726,7 @@ Public Class clsSupport_Notes
     ''' This binds the progression list and selects the default from DEFAULT_SUPPORT_PROGRESSION. It
     ''' returns False, with a message, when the parameter list is empty.
     ''' </summary>
-    Public Shared Function LoadProgressionCombo(ByRef cboProgression As AdvancedTextBox.StdComboBox, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars, Optional ByVal sParamName As String = "SUPPORT_PROGRESSION_STATUS") As Boolean
+    Public Shared Function LoadProgressionCombo(ByRef cboProgression As AdvancedTextBox.StdComboBox, ByVal typConnection As clsConnectionVars, Optional ByVal sParamName As String = "SUPPORT_PROGRESSION_STATUS") As Boolean
         Dim dvwWork As DataView
         Dim bTest As Boolean = False
         Dim lDefaultStatus As Long = 0
@@ -1804,7 +1804,7 @@ Public Class clsSupport_Notes
                         .SetItemChecked(i, False)
                     Next
                 Else
-                    DefaultStatus(chkCheckedListbox, sParamName, typConnection, sFindField:=sFindField, sDefaultField:=sDefaultField)
+                    DefaultStatus(chkCheckedListbox, sParamName, typConnection, eFindField:=sFindField, eDefaultField:=sDefaultField)
                 End If
             End With
         Catch ex As Exception
@@ -1812,7 +1812,7 @@ Public Class clsSupport_Notes
             Exit Sub
         End Try
     End Sub
-    Public Shared Sub DefaultStatus(ByVal lstCheckedListBox As CheckedListBox, ByVal sParamName As String, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars, Optional ByVal eFindField As ManageParameters.ReturnTypes = ReturnTypes.Code, Optional ByVal eDefaultField As ManageParameters.ReturnTypes = ReturnTypes.Description)
+    Public Shared Sub DefaultStatus(ByVal lstCheckedListBox As CheckedListBox, ByVal sParamName As String, ByVal typConnection As clsConnectionVars, Optional ByVal eFindField As ManageParameters.ReturnTypes = ReturnTypes.Code, Optional ByVal eDefaultField As ManageParameters.ReturnTypes = ReturnTypes.Description)
         Dim i As Integer
         Dim sFieldValue As String
         Dim iValue As Integer

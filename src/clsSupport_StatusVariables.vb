@@ -1,3 +1,4 @@
+Imports ICS_Enums
 Imports ManageParameters
 Imports System.Reflection
 
@@ -37,7 +38,7 @@ Public Class clsSupport_StatusVariables
     ''' Constructing only reloads the shared cache, so a second instance refreshes the values for
     ''' every caller.
     ''' </summary>
-    Public Sub New(ByVal typConnection As ICS_Enums.clsConnectionVars)
+    Public Sub New(ByVal typConnection As clsConnectionVars)
         Try
             LoadData(typConnection)
         Catch Ex As Exception
@@ -45,28 +46,28 @@ Public Class clsSupport_StatusVariables
         End Try
     End Sub
 
-    Public Shared Sub LoadData(ByVal typConnection As ICS_Enums.clsConnectionVars)
+    Public Shared Sub LoadData(ByVal typConnection As clsConnectionVars)
         Try
             ' Must be set before the GetStatus calls below, which all filter this view.
             dtvDataview = typConnection.prmParameters.GetParamDataView("SUPPORT_STATUS", True, False)
 
-            lStatusID_Open = Val(GetStatus(eSupportStatus.Open, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Received = Val(GetStatus(eSupportStatus.Received, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Investigation = Val(GetStatus(eSupportStatus.Investigation, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Specification = Val(GetStatus(eSupportStatus.Specification, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Estimation = Val(GetStatus(eSupportStatus.Estimation, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Quoted = Val(GetStatus(eSupportStatus.Quoted, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Accepted = Val(GetStatus(eSupportStatus.Accepted, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Scheduled = Val(GetStatus(eSupportStatus.Scheduled, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Completed = Val(GetStatus(eSupportStatus.Completed, ReturnTypes.Return_ID, typConnection))
-            lStatusID_QualityControl = Val(GetStatus(eSupportStatus.QualityControl, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Rework = Val(GetStatus(eSupportStatus.Rework, ReturnTypes.Return_ID, typConnection))
-            lStatusID_InstalledTest = Val(GetStatus(eSupportStatus.InstalledTest, ReturnTypes.Return_ID, typConnection))
-            lStatusID_InstalledLive = Val(GetStatus(eSupportStatus.InstalledLive, ReturnTypes.Return_ID, typConnection))
-            lStatusID_OnHold = Val(GetStatus(eSupportStatus.OnHold, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Cancelled = Val(GetStatus(eSupportStatus.Cancelled, ReturnTypes.Return_ID, typConnection))
-            lStatusID_FollowUp = Val(GetStatus(eSupportStatus.FollowUp, ReturnTypes.Return_ID, typConnection))
-            lStatusID_Closed = Val(GetStatus(eSupportStatus.Closed, ReturnTypes.Return_ID, typConnection))
+            lStatusID_Open = Val(GetStatus(eSupportStatus.Open, ReturnTypes.ID, typConnection))
+            lStatusID_Received = Val(GetStatus(eSupportStatus.Received, ReturnTypes.ID, typConnection))
+            lStatusID_Investigation = Val(GetStatus(eSupportStatus.Investigation, ReturnTypes.ID, typConnection))
+            lStatusID_Specification = Val(GetStatus(eSupportStatus.Specification, ReturnTypes.ID, typConnection))
+            lStatusID_Estimation = Val(GetStatus(eSupportStatus.Estimation, ReturnTypes.ID, typConnection))
+            lStatusID_Quoted = Val(GetStatus(eSupportStatus.Quoted, ReturnTypes.ID, typConnection))
+            lStatusID_Accepted = Val(GetStatus(eSupportStatus.Accepted, ReturnTypes.ID, typConnection))
+            lStatusID_Scheduled = Val(GetStatus(eSupportStatus.Scheduled, ReturnTypes.ID, typConnection))
+            lStatusID_Completed = Val(GetStatus(eSupportStatus.Completed, ReturnTypes.ID, typConnection))
+            lStatusID_QualityControl = Val(GetStatus(eSupportStatus.QualityControl, ReturnTypes.ID, typConnection))
+            lStatusID_Rework = Val(GetStatus(eSupportStatus.Rework, ReturnTypes.ID, typConnection))
+            lStatusID_InstalledTest = Val(GetStatus(eSupportStatus.InstalledTest, ReturnTypes.ID, typConnection))
+            lStatusID_InstalledLive = Val(GetStatus(eSupportStatus.InstalledLive, ReturnTypes.ID, typConnection))
+            lStatusID_OnHold = Val(GetStatus(eSupportStatus.OnHold, ReturnTypes.ID, typConnection))
+            lStatusID_Cancelled = Val(GetStatus(eSupportStatus.Cancelled, ReturnTypes.ID, typConnection))
+            lStatusID_FollowUp = Val(GetStatus(eSupportStatus.FollowUp, ReturnTypes.ID, typConnection))
+            lStatusID_Closed = Val(GetStatus(eSupportStatus.Closed, ReturnTypes.ID, typConnection))
 
         Catch Ex As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, Ex, MsgBoxStyle.Critical)
@@ -79,7 +80,7 @@ Public Class clsSupport_StatusVariables
     ''' string. Returns "" when the view is not loaded, when no row or more than one row matches,
     ''' when the field is not listed, or when an error goes to the handler.
     ''' </summary>
-    Public Shared Function GetStatus(ByVal eStatus As eSupportStatus, ByVal eReturnField As ReturnTypes, ByVal typConnection As ICS_Enums.clsConnectionVars) As String
+    Public Shared Function GetStatus(ByVal eStatus As eSupportStatus, ByVal eReturnField As ReturnTypes, ByVal typConnection As clsConnectionVars) As String
         Dim strRet As String = ""
 
         Try
@@ -131,39 +132,39 @@ Public Class clsSupport_StatusVariables
                 ' of them.
                 If .Count = 1 Then
                     Select Case eReturnField
-                        Case ManageParameters.ReturnTypes.Return_Description
+                        Case ManageParameters.ReturnTypes.Description
                             strRet = .Item(0)("Description").ToString
-                        Case ManageParameters.ReturnTypes.Return_ID
+                        Case ManageParameters.ReturnTypes.ID
                             strRet = .Item(0)("ID").ToString
-                        Case ManageParameters.ReturnTypes.Return_NumField1
+                        Case ManageParameters.ReturnTypes.NumField1
                             strRet = .Item(0)("NumField1").ToString
-                        Case ManageParameters.ReturnTypes.Return_NumField2
+                        Case ManageParameters.ReturnTypes.NumField2
                             strRet = .Item(0)("NumField2").ToString
-                        Case ManageParameters.ReturnTypes.Return_NumField3
+                        Case ManageParameters.ReturnTypes.NumField3
                             strRet = .Item(0)("NumField3").ToString
-                        Case ManageParameters.ReturnTypes.Return_NumField4
+                        Case ManageParameters.ReturnTypes.NumField4
                             strRet = .Item(0)("NumField4").ToString
-                        Case ManageParameters.ReturnTypes.Return_NumField5
+                        Case ManageParameters.ReturnTypes.NumField5
                             strRet = .Item(0)("NumField5").ToString
-                        Case ManageParameters.ReturnTypes.Return_FlagField1
+                        Case ManageParameters.ReturnTypes.FlagField1
                             strRet = .Item(0)("FlagField1").ToString
-                        Case ManageParameters.ReturnTypes.Return_FlagField2
+                        Case ManageParameters.ReturnTypes.FlagField2
                             strRet = .Item(0)("FlagField2").ToString
-                        Case ManageParameters.ReturnTypes.Return_FlagField3
+                        Case ManageParameters.ReturnTypes.FlagField3
                             strRet = .Item(0)("FlagField3").ToString
-                        Case ManageParameters.ReturnTypes.Return_FlagField4
+                        Case ManageParameters.ReturnTypes.FlagField4
                             strRet = .Item(0)("FlagField4").ToString
-                        Case ManageParameters.ReturnTypes.Return_FlagField5
+                        Case ManageParameters.ReturnTypes.FlagField5
                             strRet = .Item(0)("FlagField5").ToString
-                        Case ManageParameters.ReturnTypes.Return_TextField1
+                        Case ManageParameters.ReturnTypes.TextField1
                             strRet = .Item(0)("TextField1").ToString
-                        Case ManageParameters.ReturnTypes.Return_TextField2
+                        Case ManageParameters.ReturnTypes.TextField2
                             strRet = .Item(0)("TextField2").ToString
-                        Case ManageParameters.ReturnTypes.Return_TextField3
+                        Case ManageParameters.ReturnTypes.TextField3
                             strRet = .Item(0)("TextField3").ToString
-                        Case ManageParameters.ReturnTypes.Return_TextField4
+                        Case ManageParameters.ReturnTypes.TextField4
                             strRet = .Item(0)("TextField4").ToString
-                        Case ManageParameters.ReturnTypes.Return_TextField5
+                        Case ManageParameters.ReturnTypes.TextField5
                             strRet = .Item(0)("TextField5").ToString
                     End Select
                 End If
@@ -180,7 +181,7 @@ Public Class clsSupport_StatusVariables
     ''' Maps a stored record ID back to its status. With no matching row, the result is the enum's
     ''' default value rather than an error.
     ''' </summary>
-    Public Shared Function GetStatusEnum(ByVal lStatusID As Long, ByVal typConnection As ICS_Enums.clsConnectionVars) As eSupportStatus
+    Public Shared Function GetStatusEnum(ByVal lStatusID As Long, ByVal typConnection As clsConnectionVars) As eSupportStatus
         Try
             dtvDataview.RowFilter = "ID = " & lStatusID
             ' Unlike GetStatus, a duplicate ID here takes the first row.

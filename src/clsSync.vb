@@ -1,6 +1,6 @@
 Imports DBConnector
-Imports lantaviaSync
-Imports lantaviaSync.cls_Sync
+Imports icsSync
+Imports icsSync.cls_Sync
 Imports CentralHandlerLibrary
 Imports Newtonsoft.Json
 Imports System.Text
@@ -224,7 +224,7 @@ Public Class clsSync
 
             Dim strSQL As String = sbSelectSQL.ToString
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(ds) = TrueFalseErrorType.Errored Then
+            If typConnection.dbcConnector.DatasetIsEmpty(ds) = TrueFalseErrorType.Error Then
                 typConnection.dbcConnector.GetErrorException.Data("ExtraInfo") &= "Table being synced was: " & syncConfig.FullClassName + ", for warehouse: " + syncConfig.WarehouseCode + " in database: " + typConnection.dbcConnector.DatabaseName
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 syncResult.IsSuccessful = False

@@ -2,7 +2,7 @@ Imports System.Runtime.Remoting
 Imports System.Text.RegularExpressions
 Imports CentralHandlerLibrary
 Imports DBConnector
-Imports LANTAVIA_Enums
+Imports ICS_Enums
 Imports ManageParameters
 
 Public Class clsSyncConfig
@@ -84,9 +84,9 @@ Public Class clsSyncConfig
         Dim dsData As New DataSet
 
         Try
-            Dim lstWarehouseGuidFilters As New List(Of lantaviaSync.cls_Sync.SyncFilter)
+            Dim lstWarehouseGuidFilters As New List(Of icsSync.cls_Sync.SyncFilter)
             For Each warehouseGuid In lstGUID
-                Dim filter = New lantaviaSync.cls_Sync.SyncFilter("WarehouseId", warehouseGuid.ToString)
+                Dim filter = New icsSync.cls_Sync.SyncFilter("WarehouseId", warehouseGuid.ToString)
                 lstWarehouseGuidFilters.Add(filter)
             Next
 
@@ -200,7 +200,7 @@ Public Class clsSyncConfig
 
             ' Must have the SyncConfig.Table Attribute
             If Class_Attributes.Count <> 0 Then
-                Dim Class_SyncConfigTable = DirectCast(Class_Attributes.Where(Function(f) f.GetType() Is GetType(lantaviaSync.cls_Sync.Table)).FirstOrDefault, lantaviaSync.cls_Sync.Table)
+                Dim Class_SyncConfigTable = DirectCast(Class_Attributes.Where(Function(f) f.GetType() Is GetType(icsSync.cls_Sync.Table)).FirstOrDefault, icsSync.cls_Sync.Table)
                 If Class_SyncConfigTable IsNot Nothing Then
                     typSyncConfig.SyncConfigClassAttributes = Class_SyncConfigTable
                 End If
@@ -209,9 +209,9 @@ Public Class clsSyncConfig
             ' Get Class Property Fields
             Dim Class_Properties = Class_Type.GetProperties()
             For Each PropertyInfo In Class_Properties
-                Dim ClassSyncConfigField = DirectCast(PropertyInfo.GetCustomAttributes().Where(Function(p) p.TypeId Is GetType(Global.lantaviaSync.cls_Sync.Field)).FirstOrDefault, lantaviaSync.cls_Sync.Field)
+                Dim ClassSyncConfigField = DirectCast(PropertyInfo.GetCustomAttributes(True).Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
                 If ClassSyncConfigField IsNot Nothing Then
-                    Dim neClassSyncConfigField As New lantaviaSync.cls_Sync.ClassField
+                    Dim neClassSyncConfigField As New icsSync.cls_Sync.ClassField
                     neClassSyncConfigField.Name = PropertyInfo.Name
                     neClassSyncConfigField.FieldAttributes = ClassSyncConfigField
                     neClassSyncConfigField.FieldType = PropertyInfo.PropertyType
@@ -231,9 +231,9 @@ Public Class clsSyncConfig
             ' Get Class Variable Fields
             Dim Class_Variables = Class_Type.GetFields()
             For Each FieldInfo In Class_Variables
-                Dim ClassSyncConfigField = DirectCast(FieldInfo.GetCustomAttributes().Where(Function(p) p.TypeId Is GetType(Global.lantaviaSync.cls_Sync.Field)).FirstOrDefault, lantaviaSync.cls_Sync.Field)
+                Dim ClassSyncConfigField = DirectCast(FieldInfo.GetCustomAttributes(True).Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
                 If ClassSyncConfigField IsNot Nothing Then
-                    Dim neClassSyncConfigField As New lantaviaSync.cls_Sync.ClassField
+                    Dim neClassSyncConfigField As New icsSync.cls_Sync.ClassField
                     neClassSyncConfigField.Name = FieldInfo.Name
                     neClassSyncConfigField.FieldAttributes = ClassSyncConfigField
                     neClassSyncConfigField.FieldType = FieldInfo.FieldType
@@ -263,7 +263,7 @@ Public Class clsSyncConfig
         Return Nothing
     End Function
 
-    Public Shared Function ExecuteSyncConfigProcess(ByVal typConnection As clsConnectionVars, ByVal runMode As cls_SyncConfigProcess.SyncRunMode, ByVal processHost As cls_SyncConfigProcess.SyncHost, ByVal syncConfig As cls_SyncConfig, ByVal parameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal processResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function ExecuteSyncConfigProcess(ByVal typConnection As clsConnectionVars, ByVal runMode As cls_SyncConfigProcess.SyncRunMode, ByVal processHost As cls_SyncConfigProcess.SyncHost, ByVal syncConfig As cls_SyncConfig, ByVal parameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal processResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Dim blnSuccess As Boolean = False
 
         Try
@@ -403,7 +403,7 @@ Public Class clsSyncConfig
 
             dsDataset = typConnection.dbcConnector.GetDataSet(strSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dsDataset) = DBConnector.TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsDataset) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
         Catch ex As Exception
@@ -469,13 +469,13 @@ Public Class clsSyncConfig
 
 
                 ' Iterate through fields and checks for Field Level Dependant Classes
-                For Each typSyncConfigField As lantaviaSync.cls_Sync.ClassField In syncConfigItem.SyncConfigClassFields
+                For Each typSyncConfigField As icsSync.cls_Sync.ClassField In syncConfigItem.SyncConfigClassFields
                     If typSyncConfigField.FieldAttributes.DependantClass <> String.Empty Then
                         Dim strFieldDependantClass As String = typSyncConfigField.FieldAttributes.DependantClass
                         If syncConfigItem.FullClassName.ToUpper <> strFieldDependantClass.ToUpper Then
 
                             If typSyncConfigField.FieldAttributes.Sync Then
-                                typSyncConfigField.DependantClasses.Add(New lantaviaSync.cls_Sync.DependantClass With {.Name = strFieldDependantClass})
+                                typSyncConfigField.DependantClasses.Add(New icsSync.cls_Sync.DependantClass With {.Name = strFieldDependantClass})
                                 Dim typSyncConfigSourceClass = (From typSync In syncConfigList
                                                                 Where typSync.FullClassName.ToUpper = strFieldDependantClass.ToUpper).FirstOrDefault
 
@@ -541,9 +541,9 @@ Public Class clsSyncConfig
                             End If
 
                             Dim FieldName As String = "NumField" & FKRow("FieldCounter").ToString()
-                            Dim ParamForeignKeysField As lantaviaSync.cls_Sync.ClassField = typSyncConfig.SyncConfigClassFields.Where(Function(f) f.Name.ToUpper = FieldName.ToUpper).FirstOrDefault
+                            Dim ParamForeignKeysField As icsSync.cls_Sync.ClassField = typSyncConfig.SyncConfigClassFields.Where(Function(f) f.Name.ToUpper = FieldName.ToUpper).FirstOrDefault
                             If typSyncConfig.FullClassName.ToUpper() <> ParamDescHeaderTable.ToUpper Then
-                                ParamForeignKeysField.DependantClasses.Add(New lantaviaSync.cls_Sync.DependantClass With {.Name = ParamDescHeaderTable})
+                                ParamForeignKeysField.DependantClasses.Add(New icsSync.cls_Sync.DependantClass With {.Name = ParamDescHeaderTable})
                                 Dim typSyncConfigSourceClass = (From typSync In syncConfigList
                                                                 Where typSync.FullClassName.ToUpper = ParamDescHeaderTable.ToUpper).FirstOrDefault
                                 If typSyncConfigSourceClass IsNot Nothing Then
@@ -565,9 +565,9 @@ Public Class clsSyncConfig
         Dim strSQL As String
         Try
             For Each typSyncConfig In syncConfigList.ToList()
-                Dim the2PartFields As List(Of lantaviaSync.cls_Sync.ClassField) = typSyncConfig.SyncConfigClassFields.Where(Function(p) p.FieldAttributes.LookupTableName <> String.Empty).ToList
+                Dim the2PartFields As List(Of icsSync.cls_Sync.ClassField) = typSyncConfig.SyncConfigClassFields.Where(Function(p) p.FieldAttributes.LookupTableName <> String.Empty).ToList
 
-                For Each the2PartField As lantaviaSync.cls_Sync.ClassField In the2PartFields
+                For Each the2PartField As icsSync.cls_Sync.ClassField In the2PartFields
                     Dim stbSQL As New Text.StringBuilder()
                     Dim strReferenceFieldName As String = the2PartField.FieldAttributes.LookupReferenceTableFieldName
                     Dim strReferenceFieldValue As String = the2PartField.FieldAttributes.LookupTableName.Split("."c)(1)
@@ -595,7 +595,7 @@ Public Class clsSyncConfig
                     Dim dtResults As DataTable = typConnection.dbcConnector.GetDataTable(strSQL)
                     For Each drTableResults As DataRow In dtResults.Rows
                         Dim strTableName As String = drTableResults("TableName").ToString()
-                        the2PartField.DependantClasses.Add(New lantaviaSync.cls_Sync.DependantClass With {.Name = strTableName})
+                        the2PartField.DependantClasses.Add(New icsSync.cls_Sync.DependantClass With {.Name = strTableName})
                         Dim typSyncConfigSourceClass = (From typSync In syncConfigList
                                                         Where typSync.TableName.ToUpper = strTableName.ToUpper).FirstOrDefault
                         If typSyncConfigSourceClass IsNot Nothing Then
@@ -605,7 +605,7 @@ Public Class clsSyncConfig
                     Next
 
                     If Not dtResults Is Nothing AndAlso dtResults.Rows.Count = 0 Then
-                        the2PartField.DependantClasses.Add(New lantaviaSync.cls_Sync.DependantClass With {.Name = "Param"})
+                        the2PartField.DependantClasses.Add(New icsSync.cls_Sync.DependantClass With {.Name = "Param"})
                     End If
                 Next
             Next
@@ -625,33 +625,33 @@ Public Class clsSyncConfig
                 Dim countFullClassName As Integer = syncConfigList.Where(Function(c) c.FullClassName.ToUpper = cls_SyncConfig.FullClassName.ToUpper And c.WarehouseId = cls_SyncConfig.WarehouseId).ToList.Count()
                 If countFullClassName > 1 Then
                     Dim typSyncConfig As cls_SyncConfig = cls_SyncConfig
-                    typSyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = "SyncConfig : " & cls_SyncConfig.ClassName & " and WarehouseId : " & cls_SyncConfig.WarehouseId.ToString & " is duplicated", .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                    typSyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = "SyncConfig : " & cls_SyncConfig.ClassName & " and WarehouseId : " & cls_SyncConfig.WarehouseId.ToString & " is duplicated", .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                 End If
 
                 If cls_SyncConfig.SyncDirectionParamID = 0 Then
                     Errors = "Sync Direction is set to zero"
-                    cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                    cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                 End If
 
                 If cls_SyncConfig.SyncInterval = 0 Then
                     Errors = "Sync Interval cannot be zero"
-                    cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                    cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                 End If
 
                 If cls_SyncConfig.SyncConfigObject Is Nothing Then
                     Errors = "Class could not be instantiated"
-                    cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                    cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                 Else
                     Dim iClassType As Type = cls_SyncConfig.SyncConfigObject.GetType()
                     If cls_SyncConfig.SyncConfigType = SyncConfigType.Class Then
-                        If Not iClassType.IsSubclassOf(GetType(lantaviaSync.cls_Sync)) Then
+                        If Not iClassType.IsSubclassOf(GetType(icsSync.cls_Sync)) Then
                             Errors = "Class does not inherit cls_Sync"
-                            cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                            cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                         End If
                     ElseIf cls_SyncConfig.SyncConfigType = SyncConfigType.Param Then
                         If Not iClassType.IsSubclassOf(GetType(cls_Param)) Then
                             Errors = "Class does not inherit ManageParameters.cls_Param"
-                            cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                            cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                         End If
                     End If
                 End If
@@ -661,12 +661,12 @@ Public Class clsSyncConfig
 
                     If cls_SyncConfig.SyncConfigClassAttributes.Name = String.Empty Then
                         Errors = "cls_Sync.Table Table property is blank"
-                        cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                        cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                     End If
 
                     If cls_SyncConfig.SyncConfigClassAttributes.SyncType = String.Empty Then
                         Errors = "cls_Sync.Table SyncType property is blank"
-                        cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                        cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                     End If
 
                     If cls_SyncConfig.SyncConfigClassAttributes.ClassLevelDependants <> String.Empty AndAlso cls_SyncConfig.SyncConfigClassAttributes.ClassLevelDependants IsNot Nothing Then
@@ -677,17 +677,17 @@ Public Class clsSyncConfig
                                 Dim typSyncConfigSourceClass = (From typSync In syncConfigList Where typSync.FullClassName.ToUpper = strClassname.ToUpper).FirstOrDefault
                                 If typSyncConfigSourceClass Is Nothing Then
                                     Errors = "Class Level Dependant class" & strClassname & " is not in the sync list"
-                                    cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                                    cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                                 Else
                                     If Not typSyncConfigSourceClass.Active Then
                                         Errors = "Class Level Dependant class " & strClassname & " is not active"
-                                        cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                                        cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
 
                                     End If
                                     If typSyncConfigSourceClass.SyncConfigErrorCount > 0 Then
                                         Errors = "Class Level Dependant class " & strClassname & " has errors"
                                         If (cls_SyncConfig.FullClassName.ToUpper <> strClassname.ToUpper) Then
-                                            cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                                            cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                                         End If
 
                                     End If
@@ -697,23 +697,23 @@ Public Class clsSyncConfig
                     End If
                 Else
                     Errors = "Class does not have cls_Sync.Table attribute"
-                    cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                    cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                 End If
 
                 ' Check for fields here
                 If cls_SyncConfig.SyncConfigClassFields.Count = 0 Then
                     Errors = "There are no fields or properties defined for syncing"
-                    cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                    cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                 End If
 
                 If cls_SyncConfig.SyncConfigType = SyncConfigType.Class Then
                     Dim MyClsSync As New clsSync
 
-                    Dim retCheck As lantaviaSync.cls_Sync.SyncResult = MyClsSync.CheckSQLColumnsExists(typConnection, cls_SyncConfig)
+                    Dim retCheck As icsSync.cls_Sync.SyncResult = MyClsSync.CheckSQLColumnsExists(typConnection, cls_SyncConfig)
                     If Not retCheck.IsSuccessful Then
                         ' First ensure the error has not already been added
                         If cls_SyncConfig.SyncConfigErrors.Where(Function(d) d.Message.ToUpper = retCheck.Message.ToUpper()).FirstOrDefault Is Nothing Then
-                            cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = retCheck.Message, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                            cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = retCheck.Message, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                         End If
                     End If
                 End If
@@ -748,7 +748,7 @@ Public Class clsSyncConfig
                     If isValid = True Then
 
                         ' Iterate through fields getting Dependant Classes
-                        For Each typSyncConfigField As lantaviaSync.cls_Sync.ClassField In cls_SyncConfig.SyncConfigClassFields
+                        For Each typSyncConfigField As icsSync.cls_Sync.ClassField In cls_SyncConfig.SyncConfigClassFields
 
                             If typSyncConfigField.FieldAttributes.Sync = True And typSyncConfigField.FieldAttributes.IgnoreValidation = False Then
 
@@ -766,21 +766,21 @@ Public Class clsSyncConfig
                                     If typSyncConfigSourceClass Is Nothing Then
                                         Errors = "Dependant class " & strFieldDependantClass & " in not in the sync list"
                                         If typSyncConfigField.ClassFieldErrors.Where(Function(d) d.Message.ToUpper = Errors.ToUpper).FirstOrDefault Is Nothing Then
-                                            typSyncConfigField.ClassFieldErrors.Add(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors})
-                                            cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                                            typSyncConfigField.ClassFieldErrors.Add(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors})
+                                            cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                                         End If
 
                                     Else
                                         If Not typSyncConfigSourceClass.Active Then
                                             Errors = "Dependant class " & strFieldDependantClass & " is not active"
-                                            typSyncConfigField.ClassFieldErrors.Add(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors})
-                                            cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                                            typSyncConfigField.ClassFieldErrors.Add(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors})
+                                            cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                                         End If
                                         If typSyncConfigSourceClass.SyncConfigErrorCount > 0 Then
                                             Errors = "Dependant class " & strFieldDependantClass & " has errors"
-                                            typSyncConfigField.ClassFieldErrors.Add(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical})
+                                            typSyncConfigField.ClassFieldErrors.Add(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical})
                                             If (cls_SyncConfig.FullClassName.ToUpper <> strFieldDependantClass.ToUpper()) Then
-                                                cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                                                cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                                             End If
                                         End If
                                     End If
@@ -810,7 +810,7 @@ Public Class clsSyncConfig
                     Errors = Errors.Remove(Errors.Length - 1, 1)
 
                     For Each cls_SyncConfig As cls_SyncConfig In ProcessSyncConfigList
-                        cls_SyncConfig.AddError(New lantaviaSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = lantaviaSync.cls_Sync.ErrorType.Critical}, False)
+                        cls_SyncConfig.AddError(New icsSync.cls_Sync.ClassFieldError With {.Message = Errors, .ErrorType = icsSync.cls_Sync.ErrorType.Critical}, False)
                     Next
 
                     Exit While
@@ -854,7 +854,7 @@ Public Class clsSyncConfig
 
 #Region "SyncType : cls_Sync.SyncFilterProcess.PostAllFilters"
 #Region "Methods"
-    Private Shared Function SomethingMethod_1(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Private Shared Function SomethingMethod_1(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Console.WriteLine("Executing Method : SomethingMethod_1")
             Return True
@@ -864,7 +864,7 @@ Public Class clsSyncConfig
         End Try
     End Function
 
-    Private Shared Function SomethingMethod_2(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Private Shared Function SomethingMethod_2(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Console.WriteLine("Executing Method : SomethingMethod_2")
             Return True
@@ -874,7 +874,7 @@ Public Class clsSyncConfig
         End Try
     End Function
 
-    Private Shared Function SomethingMethod_3(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Private Shared Function SomethingMethod_3(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Console.WriteLine("Executing Method : SomethingMethod_3")
             Return True
@@ -889,12 +889,12 @@ Public Class clsSyncConfig
 
 #Region "Common SQL Functions - Used by multiple post process methods"
 
-    Private Shared Function GetSQL_GUIDValues(ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As String
+    Private Shared Function GetSQL_GUIDValues(ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As String
         Dim stbSQL As New System.Text.StringBuilder
         Dim blnFirstFlag As Boolean = True
 
         stbSQL.Append("VALUES ")
-        For Each typSyncResult As lantaviaSync.cls_Sync.SyncResult In lstProcessResults
+        For Each typSyncResult As icsSync.cls_Sync.SyncResult In lstProcessResults
             If typSyncResult.GUID = Guid.Empty AndAlso typSyncResult.SyncResultGUIDs IsNot Nothing Then
                 For Each NeoGUID As Guid In typSyncResult.SyncResultGUIDs
                     If blnFirstFlag = False Then
@@ -920,7 +920,7 @@ Public Class clsSyncConfig
 
 #Region "SyncType : cls_Sync.SyncFilterProcess.PostAllFilters"
 #Region "Methods"
-    Public Shared Function PostProcessStockTransactions(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessStockTransactions(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
 
             Dim stbSQL As New System.Text.StringBuilder
@@ -950,7 +950,7 @@ Public Class clsSyncConfig
                 dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
                 End Select
@@ -1016,7 +1016,7 @@ Public Class clsSyncConfig
     End Function
 
 
-    Public Shared Function PostProcessDebtorInvoice(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessDebtorInvoice(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Dim stbSQL As New Text.StringBuilder
 
@@ -1026,7 +1026,7 @@ Public Class clsSyncConfig
 
             Dim dtsResults As DataSet
 
-            Dim lTransID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Invoice), ReturnTypes.returnID, False)
+            Dim lTransID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Invoice), ReturnTypes.NumField1, False)
             Dim typInvoice As cls_FMS_InvoiceHeader
 
             For Each typSyncResult In lstProcessResults
@@ -1041,7 +1041,7 @@ Public Class clsSyncConfig
 
                 dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)
 
-                If typConnection.dbcConnector.DatasetIsEmpty(dtsResults) = DBConnector.TrueFalseErrorType.Err Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dtsResults) = DBConnector.TrueFalseErrorType.Error Then
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
@@ -1056,7 +1056,7 @@ Public Class clsSyncConfig
                     If typInvoice.InvoiceUpdated = DBConnector.YesNoType.Yes AndAlso Not Val(drResults("FirstTransID").ToString) > 0 Then
                         ' Set invoice to status to not updated
                         typInvoice.InvoiceUpdated = YesNoType.No
-                        typInvoice.StatusID = clsParamVar.GetID(typConnection, "INVOICE_STATUS", 0, ReturnTypes.returnID, False)
+                        typInvoice.StatusID = clsParamVar.GetID(typConnection, "INVOICE_STATUS", 0, ReturnTypes.NumField1, False)
                         Dim typInvoiceUpdate As cls_InvoiceUpdate = clsInvoiceUpdate.GetInvoiceUpdateFromInvoice(typInvoice.ID, typConnection, typInvoice, False)
                         ReDim typInvoiceUpdate.BAS_Detail(-1)
                         clsInvoiceUpdate.InvoiceUpdate(typInvoiceUpdate, False, typConnection, True)
@@ -1072,7 +1072,7 @@ Public Class clsSyncConfig
         End Try
     End Function
 
-    Public Shared Function PostProcessMenuStructure(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessMenuStructure(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
 
         Try
             If lstProcessResults Is Nothing OrElse lstProcessResults.Count = 0 Then
@@ -1083,7 +1083,7 @@ Public Class clsSyncConfig
             Dim dtsResults As DataSet
             Dim blnFirstFlag As Boolean = True
             Dim strSQL As String = "SELECT * FROM MenuStructure WHERE GUID IN("
-            For Each typSyncResult As lantaviaSync.cls_Sync.SyncResult In lstProcessResults
+            For Each typSyncResult As icsSync.cls_Sync.SyncResult In lstProcessResults
                 If blnFirstFlag = False Then
                     strSQL &= ", "
                 End If
@@ -1100,7 +1100,7 @@ Public Class clsSyncConfig
                 Next
             End If
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsResults) = TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsResults) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
 
@@ -1155,7 +1155,7 @@ Public Class clsSyncConfig
         End Try
     End Function
 
-    Public Shared Function PostProcessSalesOrders(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessSalesOrders(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Dim stbSQL As New Text.StringBuilder
             If lstProcessResults Is Nothing OrElse lstProcessResults.Count = 0 Then
@@ -1186,7 +1186,7 @@ Public Class clsSyncConfig
     End Function
 
 
-    Public Shared Function PostProcessSalesOrderLines(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessSalesOrderLines(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
 
         Try
             Dim stbSQL As New Text.StringBuilder
@@ -1214,9 +1214,9 @@ Public Class clsSyncConfig
             stbSQL.AppendLine(GetSQL_GUIDValues(lstProcessResults))
             stbSQL.AppendLine(") AS RESULTS(GUID) ON RESULTS.GUID = SalesOrderLine.GUID ")
 
-            stbSQL.AppendLine(" WHERE SalesOrder.OperationalStatusID IN (" & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Complete), ReturnTypes.returnID, False))
-            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Invoiced), ReturnTypes.returnID, False))
-            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Action), ReturnTypes.returnID, False))
+            stbSQL.AppendLine(" WHERE SalesOrder.OperationalStatusID IN (" & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Complete), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Invoiced), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Action), ReturnTypes.NumField1, False))
             stbSQL.AppendLine(")")
 
             typConnection.dbcConnector.ExecSQL(stbSQL.ToString)
@@ -1228,7 +1228,7 @@ Public Class clsSyncConfig
             Dim dtsResults As DataSet = typConnection.dbcConnector.GetDataSet(stbSQL.ToString())
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
                     For Each drResults As DataRow In dtsResults.Tables(0).Rows
@@ -1244,7 +1244,7 @@ Public Class clsSyncConfig
             Return False
         End Try
     End Function
-    Public Shared Function PostProcessPurchaseOrderLines(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessPurchaseOrderLines(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Dim stbSQL As New System.Text.StringBuilder
             Dim dtsResults As DataSet
@@ -1263,15 +1263,15 @@ Public Class clsSyncConfig
                 stbSQL.AppendLine(" FROM PurchaseOrderLine")
                 stbSQL.AppendLine(" INNER JOIN PurchaseOrder ON PurchaseOrder.ID = PurchaseOrderLine.PurchaseOrderID ")
                 stbSQL.AppendLine(" WHERE PurchaseOrder.PostProcessed = 0 ")
-                stbSQL.AppendLine(" AND PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(enumLANTAVIAOrderTypes.Transfer), ReturnTypes.returnID, False))
+                stbSQL.AppendLine(" AND PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(enumLANTAVIAOrderTypes.Transfer), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PurchaseOrderLine.QtyOrdered <> PurchaseOrderLine.QtyReceived ")
-                stbSQL.AppendLine(" AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", CLng(enumLANTAVIAOrderStatus.Released), ReturnTypes.returnID, False))
+                stbSQL.AppendLine(" AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", CLng(enumLANTAVIAOrderStatus.Released), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PurchaseOrderLine.GUID = '" & typSyncResult.GUID.ToString & "'")
 
                 dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Continue For
                     Case DBConnector.TrueFalseErrorType.True
@@ -1314,7 +1314,7 @@ Public Class clsSyncConfig
             stbSQL.AppendLine(" INNER JOIN (")
             stbSQL.AppendLine(GetSQL_GUIDValues(lstProcessResults))
             stbSQL.AppendLine(") AS RESULTS(GUID) ON RESULTS.GUID = PurchaseOrderLine.GUID ")
-            stbSQL.AppendLine(" WHERE PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(enumLANTAVIAOrderTypes.Transfer), ReturnTypes.returnID, False))
+            stbSQL.AppendLine(" WHERE PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(enumLANTAVIAOrderTypes.Transfer), ReturnTypes.NumField1, False))
             stbSQL.AppendLine(" AND PurchaseOrderLine.LocalLandedUnitCost <> SalesOrderLine.UnitCost ")
             blnSuccess = typConnection.dbcConnector.ExecSQL(stbSQL.ToString)
 
@@ -1327,7 +1327,7 @@ Public Class clsSyncConfig
             dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString())
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.True
 
@@ -1344,7 +1344,7 @@ Public Class clsSyncConfig
         End Try
     End Function
 
-    Public Shared Function PostProcessSyncFixScripts(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessSyncFixScripts(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
 
             If lstProcessResults Is Nothing OrElse lstProcessResults.Count = 0 Then
@@ -1359,7 +1359,7 @@ Public Class clsSyncConfig
             strSQL &= ") AS RESULTS(GUID) ON RESULTS.GUID = SyncFixScripts.GUID "
 
             Dim dtsResults As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsResults) = DBConnector.TrueFalseErrorType.Err Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsResults) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return False
             End If
@@ -1406,7 +1406,7 @@ Public Class clsSyncConfig
     End Function
 
 
-    Public Shared Function PostProcessCashReceiptHeader(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessCashReceiptHeader(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Dim stbSQL As New System.Text.StringBuilder
             Dim dtsResults As DataSet
@@ -1422,7 +1422,7 @@ Public Class clsSyncConfig
                 stbSQL.Clear()
                 stbSQL.AppendLine("SELECT FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(", (SELECT TOP 1 DebtorTrans.ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE DebtorID = FMS_CashReceiptsHeader.CustomerID ")
-                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.returnID, False))
+                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND DebtorTrans.PaymentReferenceID = FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine("FROM FMS_CashReceiptsHeader ")
@@ -1432,7 +1432,7 @@ Public Class clsSyncConfig
                 dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
 
@@ -1508,7 +1508,7 @@ Public Class clsSyncConfig
 
 
                 stbSQL.AppendLine("IF NOT EXISTS(SELECT ID FROM FMS_DebtorTransaction WHERE DebtorID = " & typCashReceipt.CustomerID)
-                stbSQL.AppendLine(" AND TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.returnID, False))
+                stbSQL.AppendLine(" AND TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PaymentReferenceID = " & typCashReceipt.ID & ")")
                 stbSQL.AppendLine("BEGIN")
 
@@ -1557,7 +1557,7 @@ Public Class clsSyncConfig
         End Try
     End Function
 
-    Public Shared Function PostProcessCashReceiptLines(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessCashReceiptLines(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Dim stbSQL As New System.Text.StringBuilder
             Dim dtsResults As DataSet
@@ -1574,7 +1574,7 @@ Public Class clsSyncConfig
                 stbSQL.Clear()
                 stbSQL.AppendLine("SELECT DISTINCT FMS_CashReceiptsLines.CashReceiptsHeaderID ")
                 stbSQL.AppendLine(", (SELECT TOP 1 DebtorTrans.ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE DebtorID = FMS_CashReceiptsHeader.CustomerID ")
-                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.returnID, False))
+                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND DebtorTrans.PaymentReferenceID = FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine(" FROM FMS_CashReceiptsLines ")
@@ -1585,7 +1585,7 @@ Public Class clsSyncConfig
                 dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
 
@@ -1630,7 +1630,7 @@ Public Class clsSyncConfig
             dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResults)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Sub
             End Select
@@ -1656,7 +1656,7 @@ Public Class clsSyncConfig
     End Sub
 
 
-    Public Shared Function PostProcessDebtorJournal(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of lantaviaSync.cls_Sync.SyncResult)) As Boolean
+    Public Shared Function PostProcessDebtorJournal(ByVal typConnection As clsConnectionVars, ByVal typParameter As cls_SyncConfigProcess.SyncConfigProcessParameter, ByVal lstProcessResults As List(Of icsSync.cls_Sync.SyncResult)) As Boolean
         Try
             Dim stbSQL As New System.Text.StringBuilder
             Dim dtsResults As DataSet
@@ -1673,9 +1673,9 @@ Public Class clsSyncConfig
                 stbSQL.AppendLine("SELECT FMS_DebtorJournal.* ")
                 stbSQL.AppendLine(", (SELECT TOP 1 ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE ")
                 stbSQL.AppendLine("(FMS_DebtorJournal.InvoiceID > 0 AND DebtorTrans.DocumentReferenceID = FMS_DebtorJournal.InvoiceID AND DebtorTrans.PaymentReferenceID = FMS_DebtorJournal.ID")
-                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Invoice), ReturnTypes.returnID, False) & ")")
+                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Invoice), ReturnTypes.NumField1, False) & ")")
                 stbSQL.AppendLine(" OR (FMS_DebtorJournal.InvoiceID = 0 AND DebtorTrans.DocumentReferenceID = FMS_DebtorJournal.ID ")
-                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Journal), ReturnTypes.returnID, False) & ")")
+                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Journal), ReturnTypes.NumField1, False) & ")")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine("FROM FMS_DebtorJournal ")
                 stbSQL.AppendLine(" WHERE FMS_DebtorJournal.JournalUpdated = " & DBConnector.YesNoType.Yes)
@@ -1683,7 +1683,7 @@ Public Class clsSyncConfig
 
                 dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)
 
-                If typConnection.dbcConnector.DatasetIsEmpty(dtsResults) = DBConnector.TrueFalseErrorType.Err Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dtsResults) = DBConnector.TrueFalseErrorType.Error Then
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 End If
@@ -1694,7 +1694,7 @@ Public Class clsSyncConfig
 
                         typJournal = clsDebtorJournal.Populate_FMS_DebtorJournal(dtsResults, typConnection, intCount)
 
-                        typJournal.StatusID = clsParamVar.GetID(typConnection, "JOURNAL_STATUS", CLng(enumLANTAVIAJournalStatus.Outstanding), ReturnTypes.returnID, False)
+                        typJournal.StatusID = clsParamVar.GetID(typConnection, "JOURNAL_STATUS", CLng(enumLANTAVIAJournalStatus.Outstanding), ReturnTypes.NumField1, False)
                         If clsSyncPostJournal.UpdateJournal(typJournal.ID, False, typJournal, False) = False Then
                             blnSuccess = False
                         End If
@@ -1742,7 +1742,7 @@ Public Class clsSyncConfig
                             typSyncConfig.SyncStatus = CType(.Item("SyncStatus"), SyncStatus)
                         End With
 
-                    Case DBConnector.TrueFalseErrorType.Err
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                 End Select
 
@@ -2074,7 +2074,7 @@ Public Class clsSyncConfig
             dsDataset = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False

@@ -55,7 +55,7 @@ Public Class clsSyncConfigProcess
       typErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
       ' Unknown means the emptiness check itself failed, not that the dataset was empty.
-      If typErrorType = TrueFalseErrorType.Unknown Then
+      If typErrorType = TrueFalseErrorType.Error Then
         '** Error.
         Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                                                   typConnection.dbcConnector.GetErrorException(),

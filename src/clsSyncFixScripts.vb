@@ -25,12 +25,12 @@ Public Class clsSyncFixScripts
 
         Try
             erType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If erType = DBConnector.TrueFalseErrorType.TrueFalseError_ErrorAtExecution Then
+            If erType = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                         typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-            ElseIf erType = DBConnector.TrueFalseErrorType.TrueFalseError_True Then
+            ElseIf erType = DBConnector.TrueFalseErrorType.True Then
                 'do nothing, data set is empty
-            ElseIf erType = DBConnector.TrueFalseErrorType.TrueFalseError_False Then
+            ElseIf erType = DBConnector.TrueFalseErrorType.False Then
                 ' Add is the last step for each row, so a row that throws during conversion is
                 ' never added. The exception ends the loop, and the rows read before it are
                 ' still returned.
@@ -429,16 +429,16 @@ Public Class clsSyncFixScripts
             erErrorType = typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
             ' An execution error also yields False, the same answer as no matching name, after
             ' it has been reported.
-            If erErrorType = DBConnector.TrueFalseErrorType.TrueFalseError_ErrorAtExecution Then
+            If erErrorType = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                                                         typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 IsExist_SyncFixScripts = False
                 Exit Function
-            ElseIf erErrorType = DBConnector.TrueFalseErrorType.TrueFalseError_False Then
+            ElseIf erErrorType = DBConnector.TrueFalseErrorType.False Then
                 'data exists
                 IsExist_SyncFixScripts = True
                 Exit Function
-            ElseIf erErrorType = DBConnector.TrueFalseErrorType.TrueFalseError_True Then
+            ElseIf erErrorType = DBConnector.TrueFalseErrorType.True Then
                 'does not exist
                 IsExist_SyncFixScripts = False
                 Exit Function

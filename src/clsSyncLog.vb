@@ -23,12 +23,12 @@ Public Class clsSyncLog
 
         Try
             erType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If erType = DBConnector.TrueFalseErrorType.TrueFalseError_ErrorAtExecution Then
+            If erType = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                         typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-            ElseIf erType = DBConnector.TrueFalseErrorType.TrueFalseError_True Then
+            ElseIf erType = DBConnector.TrueFalseErrorType.True Then
                 'do nothing, data set is empty
-            ElseIf erType = DBConnector.TrueFalseErrorType.TrueFalseError_False Then
+            ElseIf erType = DBConnector.TrueFalseErrorType.False Then
                 ' Result and RecordsUpdated are read without a DBNull check. A NULL sends control
                 ' to the catch, and the rows already added are returned.
                 For Each objDataRow In dtsDataset.Tables(0).Rows

@@ -22,7 +22,7 @@ Public Class clsSyncLogStatus
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                            typConnection.dbcConnector.GetErrorException, _
                                                            MsgBoxStyle.Critical)
@@ -380,7 +380,7 @@ Public Class clsSyncLogStatus
             DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(DataSet)
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                            typConnection.dbcConnector.GetErrorException, _
                                                            MsgBoxStyle.Critical)

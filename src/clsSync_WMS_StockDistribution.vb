@@ -1,4 +1,4 @@
-Imports daldeRel
+Imports icsSync
 
 ''' <summary>
 ''' Data access for WMS_StockDistribution rows. Each SQL builder in this class returns an EXEC
@@ -17,9 +17,9 @@ Public Class clsStockDistribution
         Dim lstWMS_StockDistribution As New List(Of cls_WMS_StockDistribution)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Not_OK
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.It_Is_OK
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only DocumentDate is checked for DBNull. A null in any other column
                     ' throws, and the list then holds only the rows read before it.
                     For Each rwRow As DataRow In dtsDataset.Tables(0).Rows

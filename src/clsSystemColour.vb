@@ -15,7 +15,7 @@ Public Class clsSystemColour
          sRGBCode = clsUserPreferences.GetColourRGBCode(typConnection.chlHandler.UserID, typConnection)
 
          If sRGBCode.Length = 0 Then
-            sRGBCode = typConnection.prmParameters.GetParamID("SYS_PREFERENCES", SearchParam_Types.FieldID, "GRID_LOOK_UP_COLOUR", SearchParam_SortByTypes.Field1)
+            sRGBCode = typConnection.prmParameters.GetParamID("SYS_PREFERENCES", SearchParam_Types.Code, "GRID_LOOK_UP_COLOUR", SearchParam_SortByTypes.Description)
             If sRGBCode.Length = 0 Then sRGBCode = "RGB(248,248,255)"
          End If
 

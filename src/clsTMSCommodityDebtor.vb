@@ -14,7 +14,7 @@ Public Class clsTMSCommodityDebtor
 
         Try
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) <> DBConnector.TrueFalseErrorType.Null Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) <> DBConnector.TrueFalseErrorType.Error Then
                 If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.False Then
                     With dtsDataset.Tables(0).Rows(iRow)
                         typ_TMS_CommodityDebtor.ID = .Item("ID")

@@ -20,7 +20,7 @@ Public Class clsTMSContainerStatusVar
 
     End Sub
 
-    Public Shared Function GetValue(ByVal eStatus As eTMSContainerStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Name) As String
+    Public Shared Function GetValue(ByVal eStatus As eTMSContainerStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
         Dim strName As String = ""
 
         Try

@@ -104,7 +104,7 @@ Friend Class clsTMSInvoicePrint
             End If
             ' When INVOICE_FORCE_PRINT is Yes, the preview is skipped and the print dialog is
             ' shown directly.
-            Dim bforce As Boolean = Me._typDebtorInvoiceDefaults.GetValue_DefaultValue("INVOICE_FORCE_PRINT") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No)
+            Dim bforce As Boolean = Me._typDebtorInvoiceDefaults.GetValue_DefaultValue("INVOICE_FORCE_PRINT") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes)
             If bforce = True Then
                 bPreview = False
             End If
@@ -180,7 +180,7 @@ Friend Class clsTMSInvoicePrint
             _typCNCredit = New cls_TMS_CNCredit()
             ' The detailed invoice type ID is looked up once and kept for later calls.
             If _lDetailedInvoiceID = 0 Then
-                _lDetailedInvoiceID = Val(typConnection.prmParameters.GetParamID("INVOICE_TYPE", SearchParam_Types.Code, 1, SearchParam_SortByTypes.SortByCode))
+                _lDetailedInvoiceID = Val(typConnection.prmParameters.GetParamID("INVOICE_TYPE", SearchParam_Types.Code, 1, SearchParam_SortByTypes.Code))
             End If
 
             ' A missing or zero MaxPagePerPrintJob setting falls back to 10 pages per job.
@@ -259,7 +259,7 @@ Friend Class clsTMSInvoicePrint
         Try
             dtsData = _typConnection.prmParameters.GetParamDataset("INVOICE_PRINTING_FORMAT", True, False)
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, _typConnection.dbcConnector.GetErrorException())
                     Exit Sub
 
@@ -315,9 +315,9 @@ Friend Class clsTMSInvoicePrint
             Me._typInvoice = typInvoice
             Me._typCompanyInfo = clsCompanyInfo.GetCompanyInfo(Me._typConnection)
             Me._typDebtor = clsDebtor.GetDebtor(Me._typInvoice.CustID, Me._typConnection, True)
-            Me._sReprint = Me._typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Description, "Reprint", SearchParam_SortByTypes.SortByDescription)
+            Me._sReprint = Me._typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Description, "Reprint", SearchParam_SortByTypes.Description)
             Me._dtsMessages = Me._typConnection.prmParameters.GetParamDataset("INVOICE_MESSAGE", True, True)
-            If (Me._typConnection.dbcConnector.DatasetIsEmpty(Me._dtsMessages) = TrueFalseErrorType.Err) Then
+            If (Me._typConnection.dbcConnector.DatasetIsEmpty(Me._dtsMessages) = TrueFalseErrorType.Error) Then
                 Me._typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, _typConnection.dbcConnector.GetErrorException())
             End If
 
@@ -340,22 +340,22 @@ Friend Class clsTMSInvoicePrint
 
 
             Dim lUseFinMess As Long = Val(_typConsignmentInvoicePrinting.GetValue("USE_FINANCIAL_MESSAGE", clsDefaultValueVar.EnumReturnValue.DefaultValue))
-            If lUseFinMess = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If lUseFinMess = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bUseFinMess = True
             End If
             ' This setting is inverted: Yes here turns remittance details off.
             Dim lRemitDetails As Long = Val(_typConsignmentInvoicePrinting.GetValue("NO_REMITTANCE_DETAILS", clsDefaultValueVar.EnumReturnValue.DefaultValue))
-            If lRemitDetails = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If lRemitDetails = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bUseRemitDetails = False
             Else
                 _bUseRemitDetails = True
             End If
             Dim lUseTradeName As Long = Val(_typConsignmentInvoicePrinting.GetValue("USE_TRADING_NAME", clsDefaultValueVar.EnumReturnValue.DefaultValue))
-            If lUseTradeName = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If lUseTradeName = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bUseTradingName = True
             End If
             Dim lHideFuelLevyLines As Long = Val(_typConsignmentInvoicePrinting.GetValue("HIDE_FUEL_LEVY_LINES", clsDefaultValueVar.EnumReturnValue.DefaultValue))
-            If lHideFuelLevyLines = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If lHideFuelLevyLines = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bHideFuelLevyLines = True
             End If
             Dim lFuelLevyID As Long = Val(_typConsignmentInvoicePrinting.GetValue("INVPRINT_DEFAULT_FUELLEVY", clsDefaultValueVar.EnumReturnValue.DefaultValue))
@@ -365,12 +365,12 @@ Friend Class clsTMSInvoicePrint
 
 
             Dim lGetReceiverZone As Long = Val(_typConsignmentInvoicePrinting.GetValue("GET_RECEIVER_ZONE", clsDefaultValueVar.EnumReturnValue.DefaultValue))
-            If lGetReceiverZone = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If lGetReceiverZone = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bGetReceiverZone = True
             End If
 
             Dim lSeparateLine As Long = Val(_typConsignmentInvoicePrinting.GetValue("SEPARATE_CONSIGNMENTLINE", clsDefaultValueVar.EnumReturnValue.DefaultValue))
-            If lSeparateLine = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If lSeparateLine = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bPrintSeparateConsLine = True
                 ' The second value of the same setting is only read when separate consignment
                 ' lines are on. A value of 1 repeats the consignment heading on each extra
@@ -381,16 +381,16 @@ Friend Class clsTMSInvoicePrint
             End If
 
             Dim lUseCommodityDesc As Long = Val(_typConsignmentInvoicePrinting.GetValue("USE_COMMODITY_DESCRIPTION", clsDefaultValueVar.EnumReturnValue.DefaultValue))
-            If lUseCommodityDesc = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If lUseCommodityDesc = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bUseCommodityDesc = True
             End If
 
             Dim lHideZeroValueExtraChg As Long = Val(_typConsignmentInvoicePrinting.GetValue("HIDE_ZEROVALUE_EXTRACHARGE", clsDefaultValueVar.EnumReturnValue.DefaultValue))
-            If lHideZeroValueExtraChg = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If lHideZeroValueExtraChg = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bHideZeroValueExtraChg = True
             End If
 
-            If Val(Me._typConsignmentInvoicing.GetValue("CN_INV_SUMMARISEBYSENDER", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes_No) Then
+            If Val(Me._typConsignmentInvoicing.GetValue("CN_INV_SUMMARISEBYSENDER", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes) Then
                 _bSummariseBySender = True
             End If
 
@@ -596,7 +596,7 @@ Friend Class clsTMSInvoicePrint
             sbHeader.Replace("%InvoiceMessage%", HtmlEncode(Me._typInvoice.TextField9))
 
             ' %Reprint% is filled only when the invoice was already flagged as printed.
-            If Me._typInvoice.InvoicePrintedFlag = YesNoType.Yes_No Then
+            If Me._typInvoice.InvoicePrintedFlag = YesNoType.Yes Then
                 sbHeader.Replace("%Reprint%", HtmlEncode(Me._sReprint))
             Else
                 sbHeader.Replace("%Reprint%", "")
@@ -890,7 +890,7 @@ Friend Class clsTMSInvoicePrint
 
             ' The invoice is marked printed in every mode, including batch, where pages are
             ' only built here and sent to the printer afterwards.
-            clsInvoice.UpdatePrintedFlag(_typInvoice.ID, YesNoType.Yes_No, _typConnection)
+            clsInvoice.UpdatePrintedFlag(_typInvoice.ID, YesNoType.Yes, _typConnection)
         Catch ex As Exception
             Me._typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex)
         End Try
@@ -1278,7 +1278,7 @@ Friend Class clsTMSInvoicePrint
                 sbLines.Replace("%ConRefNumber%", HtmlEncode(.TextField8))
                 sbLines.Replace("%JobReference%", HtmlEncode(_typConsignment.Job_Reference))
 
-                sFreightType = _typConnection.prmParameters.GetParamClass("FREIGHT_TYPE", SearchParam_SortByTypes.SortByCode, _typConsignment.FreightTypeID).Description
+                sFreightType = _typConnection.prmParameters.GetParamClass("FREIGHT_TYPE", SearchParam_SortByTypes.ID, _typConsignment.FreightTypeID).Description
                 sbLines.Replace("%FreightType%", HtmlEncode(sFreightType))
 
                 sbLines.Replace("%SenderReceiver%", HtmlEncode(sSender & vbNewLine & sReceiver))
@@ -1316,7 +1316,7 @@ Friend Class clsTMSInvoicePrint
 
             ' The override subtotal is printed only when the consignment's OverrideSubTotal is
             ' Yes.
-            If _typConsignment.OverrideSubTotal = YesNoType.Yes_No Then
+            If _typConsignment.OverrideSubTotal = YesNoType.Yes Then
                 sbLines.Replace("%OverrideSubtotal%", HtmlEncode(Me._typConnection.mlpProcessor.FormatNumber(Convert.ToDouble(_typConsignment.SubTotal), "Currency")))
             Else
                 sbLines.Replace("%OverrideSubtotal%", HtmlEncode(""))
@@ -1377,7 +1377,7 @@ Friend Class clsTMSInvoicePrint
                 Me._decGSTTotal += .NumField3
                 Me._decCurTotal += .Amount
             End With
-            If _typConsignment.OverrideSubTotal = YesNoType.Yes_No Then
+            If _typConsignment.OverrideSubTotal = YesNoType.Yes Then
                 sbLines.Replace("%OverrideSubtotal%", HtmlEncode(Me._typConnection.mlpProcessor.FormatNumber(Convert.ToDouble(_typConsignment.SubTotal), "Currency")))
             Else
                 sbLines.Replace("%OverrideSubtotal%", HtmlEncode(""))
@@ -1583,7 +1583,7 @@ Friend Class clsTMSInvoicePrint
                     ' Amounts are blanked when the consignment subtotal is overridden and
                     ' SUBTOTAL_BLANK_PRINT is Yes. Extra charge rows always keep their
                     ' amounts.
-                    If _typConsignment.OverrideSubTotal = YesNoType.Yes_No _
+                    If _typConsignment.OverrideSubTotal = YesNoType.Yes _
                         And bExtraChgLine = False And
                         _typConsignmentInvoicePrinting.GetValue_DefaultValue("SUBTOTAL_BLANK_PRINT") = clsYesNoVar.Yes(_typConnection) Then
                         sbLines.Replace("%ChargeAmount%", HtmlEncode(""))
@@ -1752,7 +1752,7 @@ Friend Class clsTMSInvoicePrint
 
             sbSummaryDetails.Replace("%TotalAmountBeforeGST%", HtmlEncode(Me._typConnection.mlpProcessor.FormatNumber(Convert.ToDouble(Me._decCurTotal - Me._decGSTTotal), "Currency")))
             sbSummaryDetails.Replace("%TotalAmount%", HtmlEncode(Me._typConnection.mlpProcessor.FormatNumber(Convert.ToDouble(Me._decCurTotal), "Currency")))
-            sbSummaryDetails.Replace("%CompBankName%", HtmlEncode(Me._typConnection.prmParameters.GetParamID("FMS_BANK", SearchParam_Types.ID, CStr(typCompBank.BankID), SearchParam_SortByTypes.SortByDescription)))
+            sbSummaryDetails.Replace("%CompBankName%", HtmlEncode(Me._typConnection.prmParameters.GetParamID("FMS_BANK", SearchParam_Types.ID, CStr(typCompBank.BankID), SearchParam_SortByTypes.Description)))
             sbSummaryDetails.Replace("%AccountName%", HtmlEncode(typCompBank.AccountName))
             sbSummaryDetails.Replace("%CompBSB%", HtmlEncode(typCompBank.BSBNo))
             sbSummaryDetails.Replace("%CompBankAccount%", HtmlEncode(typCompBank.AccountNo))
@@ -1926,7 +1926,7 @@ Friend Class clsTMSInvoicePrint
 
             ' The commodity and sender are fetched again only when the ID changes.
             If _typCommodity.ID <> lCommodityID Then
-                _typCommodity = clsParamVar.GetClass(_typConnection, "COMMODITY", ReturnTypes.DisplayValue, lCommodityID)
+                _typCommodity = clsParamVar.GetClass(_typConnection, "COMMODITY", ReturnTypes.ID, lCommodityID)
             End If
 
             If _typSender.ID <> lSenderID Then
@@ -2035,7 +2035,7 @@ Friend Class clsTMSInvoicePrint
 
             ' When USE_CHARGE_DELIVERY_ZONE is Yes, the zone comes from the charge zone;
             ' otherwise it comes from the receiver's pickup/delivery area.
-            If Val(_typConsignmentInvoicePrinting.GetValue("USE_CHARGE_DELIVERY_ZONE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(_typConnection, YesNoType.Yes_No) Then
+            If Val(_typConsignmentInvoicePrinting.GetValue("USE_CHARGE_DELIVERY_ZONE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(_typConnection, YesNoType.Yes) Then
                 sSQL = " SELECT "
                 sSQL &= "   DeliveryZone.Code "
                 sSQL &= " FROM ChargeZone "
@@ -2052,7 +2052,7 @@ Friend Class clsTMSInvoicePrint
             End If
             Dim dtsResult As DataSet = _typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, _typConnection.dbcConnector.GetErrorException())
                 Case TrueFalseErrorType.False
                     ' The LEFT JOIN can return a row with a null Code; the result then stays
@@ -2071,7 +2071,7 @@ Friend Class clsTMSInvoicePrint
         Dim sResult As String = ""
         Try
             Dim typParam As cls_Param
-            typParam = _typConnection.prmParameters.GetParamClass("COMMODITY", SearchParam_SortByTypes.SortByDescription, sDescription)
+            typParam = _typConnection.prmParameters.GetParamClass("COMMODITY", SearchParam_SortByTypes.Description, sDescription)
             ' When no commodity has this description, the text is printed as given.
             If typParam.ID = 0 Then
                 sResult = sDescription
@@ -2126,7 +2126,7 @@ Friend Class clsTMSInvoicePrint
             ' This excludes the transaction whose DocumentReferenceID is this invoice, under
             ' the document type looked up with code 1.
             If lExistID > 0 Then
-                lDocumentType = _typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.Code, 1, SearchParam_SortByTypes.SortByCode)
+                lDocumentType = _typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.Code, 1, SearchParam_SortByTypes.Code)
                 sSQL &= " AND ID NOT IN( SELECT ID FROM [FMS_DebtorTransaction] WHERE "
                 sSQL &= " [DocumentReferenceID] = " & lExistID
                 sSQL &= " AND [DocumentTypeID] = " & lDocumentType
@@ -2135,7 +2135,7 @@ Friend Class clsTMSInvoicePrint
 
             Dim dtsData As DataSet = _typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, _typConnection.dbcConnector.GetErrorException())
 
                 Case TrueFalseErrorType.False
@@ -2167,7 +2167,7 @@ Friend Class clsTMSInvoicePrint
                 dtsData = .GetDataSet(sSQL)
                 Select Case .DatasetIsEmpty(dtsData)
 
-                    Case TrueFalseErrorType.Err
+                    Case TrueFalseErrorType.Error
                         _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException())
                     Case TrueFalseErrorType.False
                         sRate = _typConnection.mlpProcessor.FormatNumber(dtsData.Tables(0).Rows(0).Item("FuelLevyPercent"), "Decimal").ToString

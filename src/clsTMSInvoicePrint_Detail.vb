@@ -131,7 +131,7 @@ Public Class clsTMSInvoicePrint_Detail
                 ' detail layout describes that one consignment.
                 _typConsignment = clsConsignment.GetConsignment(CLng(typInvoice.InvoiceLines(0).NumField1), typConnection, False)
                 _typConsignment.ConsignmentLines = clsConsignmentLine.GetConsignmentLines(_typConsignment.ID, typConnection, clsConsignmentLine.EnumConsignmentLineTable.ConsignmentLine, False)
-                Dim typExtras As clsConsignmentExtraCharge.cls_Consignment_ExtraCharges()
+                Dim typExtras As DataSet
                 typExtras = clsConsignmentExtraCharge.GetConsignmentExtraCharges(_typConsignment, typConnection, clsConsignmentExtraCharge.EnumConsignmentExtraChargesTable.ConsignmentExtraCharges, False)
                 clsConsignmentExtraCharge.PopulateExtraChargeLines(typExtras, _typConsignment, typConnection)
             End If
@@ -154,7 +154,7 @@ Public Class clsTMSInvoicePrint_Detail
             If typInvoice.InvoiceLines.Length > 0 Then
                 _typConsignment = clsConsignment.GetConsignment(CLng(typInvoice.InvoiceLines(0).NumField1), typConnection, False)
                 _typConsignment.ConsignmentLines = clsConsignmentLine.GetConsignmentLines(_typConsignment.ID, typConnection, clsConsignmentLine.EnumConsignmentLineTable.ConsignmentLine, False)
-                Dim typExtras As clsConsignmentExtraCharge.cls_Consignment_ExtraCharges()
+                Dim typExtras As DataSet
                 typExtras = clsConsignmentExtraCharge.GetConsignmentExtraCharges(_typConsignment, typConnection, clsConsignmentExtraCharge.EnumConsignmentExtraChargesTable.ConsignmentExtraCharges, False)
                 clsConsignmentExtraCharge.PopulateExtraChargeLines(typExtras, _typConsignment, typConnection)
             End If
@@ -331,7 +331,7 @@ Public Class clsTMSInvoicePrint_Detail
                 Case DBConnector.TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Sub
-                Case DBConnector.TrueFalseErrorType.No
+                Case DBConnector.TrueFalseErrorType.False
                     Dim typFormat As ManageParameters.cls_Param
                     Dim i As Integer
 
@@ -368,10 +368,10 @@ Public Class clsTMSInvoicePrint_Detail
 
             _typCompanyInfo = clsCompanyInfo.GetCompanyInfo(typConnection)
             _typDebtor = clsDebtor.GetDebtor(_typInvoice.CustID, _typConnection, True, False)
-            _sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Reprint", ManageParameters.SearchParam_SortByTypes.Field1)
+            _sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Reprint", ManageParameters.SearchParam_SortByTypes.Description)
             ' The debtor counts as financed only when Field10 of its payment detail parameter is
             ' 1.
-            If CInt(Val(_typConnection.prmParameters.GetParamID("PAYMENT_DETAIL", ManageParameters.SearchParam_Types.ID, CStr(_typDebtor.PaymentDetailID), ManageParameters.SearchParam_SortByTypes.Field10))) = 1 Then _bFinanced = True
+            If CInt(Val(_typConnection.prmParameters.GetParamID("PAYMENT_DETAIL", ManageParameters.SearchParam_Types.ID, CStr(_typDebtor.PaymentDetailID), ManageParameters.SearchParam_SortByTypes.ID))) = 1 Then _bFinanced = True
 
             _typTerms = _typConnection.prmParameters.GetParamClass("TRADING_TERMS", _typDebtor.TermsID)
 
@@ -385,16 +385,16 @@ Public Class clsTMSInvoicePrint_Detail
 
             ' Each option is on only when its stored default equals the primary key of the Yes
             ' value.
-            If CLng(Val(typCMVar.GetValue("USE_FINANCIAL_MESSAGE", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.PrimaryKey) Then _bUseFinMess = True
+            If CLng(Val(typCMVar.GetValue("USE_FINANCIAL_MESSAGE", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then _bUseFinMess = True
 
             ' The stored option is phrased negatively, so Yes here turns remittance details off.
-            If CLng(Val(typCMVar.GetValue("NO_REMITTANCE_DETAILS", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.PrimaryKey) Then
+            If CLng(Val(typCMVar.GetValue("NO_REMITTANCE_DETAILS", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 _bUseRemitDetails = False
             Else
                 _bUseRemitDetails = True
             End If
 
-            If CLng(Val(typCMVar.GetValue("USE_TRADING_NAME", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.PrimaryKey) Then _bUseTradingName = True
+            If CLng(Val(typCMVar.GetValue("USE_TRADING_NAME", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then _bUseTradingName = True
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, vbCritical)
@@ -839,7 +839,7 @@ Public Class clsTMSInvoicePrint_Detail
                 iError = .DatasetIsEmpty(dstData)
                 If iError = DBConnector.TrueFalseErrorType.Error Then
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException, vbCritical)
-                ElseIf iError = DBConnector.TrueFalseErrorType.No Then
+                ElseIf iError = DBConnector.TrueFalseErrorType.False Then
                     With dstData.Tables(0)
                         ' Only the first row is used. When no row is returned, the fields are
                         ' blank and the length is 0.
@@ -1510,7 +1510,7 @@ Public Class clsTMSInvoicePrint_Detail
             stbBuilder.Replace("%OverdueAmount%", _typConnection.mlpProcessor.FormatNumber(CDbl(_decOverDue), "Currency"))
             stbBuilder.Replace("%WeekTrading%", HttpUtility.HtmlEncode(_typConnection.mlpProcessor.FormatNumber(CDbl(_decCurTotal), "Currency")))
 
-            stbBuilder.Replace("%CompBankName%", HttpUtility.HtmlEncode(_typConnection.prmParameters.GetParamID("FMS_BANK", ManageParameters.SearchParam_Types.ID, CStr(bankAcct.BankID), ManageParameters.SearchParam_SortByTypes.Field1)))
+            stbBuilder.Replace("%CompBankName%", HttpUtility.HtmlEncode(_typConnection.prmParameters.GetParamID("FMS_BANK", ManageParameters.SearchParam_Types.ID, CStr(bankAcct.BankID), ManageParameters.SearchParam_SortByTypes.Description)))
             stbBuilder.Replace("%AccountName%", HttpUtility.HtmlEncode(bankAcct.AccountName))
             stbBuilder.Replace("%CompBSB%", HttpUtility.HtmlEncode(bankAcct.BSBNo))
             stbBuilder.Replace("%CompBankAccount%", HttpUtility.HtmlEncode(bankAcct.AccountNo))
@@ -1582,7 +1582,7 @@ Public Class clsTMSInvoicePrint_Detail
         dstNotes = _typConnection.dbcConnector.GetDataSet(sSQL)
 
         ' Notes with a NULL Detail are skipped.
-        If _typConnection.dbcConnector.DatasetIsEmpty(dstNotes) = DBConnector.TrueFalseErrorType.No Then
+        If _typConnection.dbcConnector.DatasetIsEmpty(dstNotes) = DBConnector.TrueFalseErrorType.False Then
             For iLineCount = 0 To dstNotes.Tables(0).Rows.Count - 1
                 If Not IsDBNull(dstNotes.Tables(0).Rows(iLineCount).Item(0)) Then
                     _sCRMNotes &= dstNotes.Tables(0).Rows(iLineCount).Item(0) & vbCr
@@ -1693,7 +1693,7 @@ Public Class clsTMSInvoicePrint_Detail
             ' Excludes the transaction raised for the given invoice document. The document type ID
             ' is looked up as the Invoice document reference type.
             If lExistID > 0 Then
-                lTypeID = _typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.Field6, ManageParameters.DocumentType.Invoice, ManageParameters.SearchParam_SortByTypes.ID)
+                lTypeID = _typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, ManageParameters.DocumentType.Invoice, ManageParameters.SearchParam_SortByTypes.ID)
                 sSQL &= " AND ID NOT IN( SELECT ID FROM [FMS_DebtorTransaction] WHERE "
                 sSQL &= " [DocumentReferenceID] = " & lExistID
                 sSQL &= " AND [DocumentTypeID] = " & lTypeID
@@ -1705,7 +1705,7 @@ Public Class clsTMSInvoicePrint_Detail
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dstAmount)
                 Case DBConnector.TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.No
+                Case DBConnector.TrueFalseErrorType.False
                     ' SUM returns NULL when nothing matches, so the amount stays 0.
                     If Not IsDBNull(dstAmount.Tables(0).Rows(0).Item("TotalAmount")) Then
                         dAmt = CDbl(dstAmount.Tables(0).Rows(0).Item("TotalAmount"))
@@ -1737,7 +1737,7 @@ Public Class clsTMSInvoicePrint_Detail
                 Select Case .DatasetIsEmpty(dstFLPercent)
                     Case DBConnector.TrueFalseErrorType.Error
                         _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, .GetErrorException, MsgBoxStyle.Critical)
-                    Case DBConnector.TrueFalseErrorType.No
+                    Case DBConnector.TrueFalseErrorType.False
                         ' Uses the rate of the first fuel levy charge found. With no such charge
                         ' the result is "".
                         sReturn = CType(_typConnection.mlpProcessor.FormatNumber(CDbl(dstFLPercent.Tables(0).Rows(0).Item("FuelLevyPercent")), "Decimal"), String).ToString

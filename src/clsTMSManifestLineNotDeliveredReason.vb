@@ -21,7 +21,7 @@ Public Class clsTMSManifestLineNotDeliveredReason
 
             If eResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-            ElseIf eResult = DBConnector.TrueFalseErrorType.NoErrorFalse Then
+            ElseIf eResult = DBConnector.TrueFalseErrorType.False Then
 
                 ' A DBNull in ID, ManifestLineID, ReasonID or CreatedUserID makes CLng throw. The
                 ' exception is reported, and any fields set before it stay set.
@@ -288,7 +288,7 @@ Public Class clsTMSManifestLineNotDeliveredReason
 
             dtsResult = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsResult) = DBConnector.TrueFalseErrorType.NoErrorFalse Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsResult) = DBConnector.TrueFalseErrorType.False Then
 
                 ManifestLineNotDeliveredReason_IsUsed = True
 

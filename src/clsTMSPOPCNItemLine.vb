@@ -15,7 +15,7 @@ Public Class clsTMSPOPCNItemLine
         Try
             ' Only process data from a filled dataset
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                         typConnection.dbcConnector.GetErrorException(), _
                                                         MsgBoxStyle.Critical)
@@ -62,7 +62,7 @@ Public Class clsTMSPOPCNItemLine
         Try
             ' Only process data from a filled dataset
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, _
                                                         typConnection.dbcConnector.GetErrorException(), _
                                                         MsgBoxStyle.Critical)

@@ -85,9 +85,9 @@ Public Class clsTMSQAAnswer
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            Case DBConnector.TrueFalseErrorType.TrueState
+            Case DBConnector.TrueFalseErrorType.True
                 'no rows, nothing to do
-            Case DBConnector.TrueFalseErrorType.FalseState
+            Case DBConnector.TrueFalseErrorType.False
                 Dim drow As DataRow = dtsDataset.Tables(0).Rows(CInt(lRow))
                 ' Val of the text form turns a DBNull column into 0 rather than throwing, so null
                 ' IDs, coordinates and the reference type load as 0.

@@ -5,7 +5,7 @@ Public Class clsTMSQAAnswerLine
         
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typTMS_QAAnswerLine.ID = Val(.Item("ID").ToString)
                         typTMS_QAAnswerLine.QAAnswerID = Val(.Item("QAAnswerID").ToString)
@@ -26,7 +26,7 @@ Public Class clsTMSQAAnswerLine
                            typTMS_QAAnswerLine._IsChanged = Val(.Item("IsChanged").ToString)
                         End If
                     End With
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

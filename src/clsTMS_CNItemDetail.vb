@@ -17,7 +17,7 @@ Public Class clsTMS_CNItemDetail
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.OK
+                Case DBConnector.TrueFalseErrorType.False
 
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         ' CLng and CInt throw on a DBNull column. The object then comes back with

@@ -10,7 +10,7 @@ Public Class clsTMS_ConsignmentBCTI
             ' DatasetIsEmpty answers "is it empty?", so False means rows exist. True gives an
             ' empty list with no error reported; only ErrorHasOccured reaches the handler.
             Dim eDataset As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If eDataset <> DBConnector.TrueFalseErrorType.ErrorHasOccured Then
+            If eDataset <> DBConnector.TrueFalseErrorType.Error Then
                 If eDataset = DBConnector.TrueFalseErrorType.False Then
                     For Each drRow As DataRow In dtsDataset.Tables(0).Rows
                         Dim typTMS_ConsignmentBCTI As New cls_TMS_ConsignmentBCTI()
@@ -321,7 +321,7 @@ Public Class clsTMS_ConsignmentBCTI
             ' DatasetIsEmpty answers "is it empty?", so False means at least one matching row
             ' exists.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsInUse)
-                Case DBConnector.TrueFalseErrorType.ErrorHasOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False

@@ -16,7 +16,7 @@ Public Class clsTMS_ConsignmentChangeLog
       ' An empty dataset is not an error. The caller gets a new object with ID 0 rather than
       ' Nothing.
       Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-        Case TrueFalseErrorType.Not_Empty
+        Case TrueFalseErrorType.False
           ' iRow must be less than the row count. Otherwise the exception is caught and
           ' reported, and a partly filled object is returned.
           With dtsDataset.Tables(0).Rows(iRow)
@@ -65,8 +65,8 @@ Public Class clsTMS_ConsignmentChangeLog
 
           End With
 
-        Case TrueFalseErrorType.Is_Empty
-        Case TrueFalseErrorType.Error_Has_Occured
+        Case TrueFalseErrorType.True
+        Case TrueFalseErrorType.Error
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
       End Select
     Catch ex As Exception
@@ -322,13 +322,13 @@ Public Class clsTMS_ConsignmentChangeLog
       ' TextField2 is compared first. Only row 0 of the result is used.
       sSQL &= " ORDER BY TextField2 DESC, NumField3 DESC" & vbCrLf
       Dim dst As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
-      If typConnection.dbcConnector.DatasetIsEmpty(dst) = TrueFalseErrorType.Error_Has_Occured Then
+      If typConnection.dbcConnector.DatasetIsEmpty(dst) = TrueFalseErrorType.Error Then
         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
         Return False
       End If
       ' An empty result returns False and leaves the codes as they were, '' when called from
       ' Populate.
-      If typConnection.dbcConnector.DatasetIsEmpty(dst) <> TrueFalseErrorType.Not_Empty Then
+      If typConnection.dbcConnector.DatasetIsEmpty(dst) <> TrueFalseErrorType.False Then
         Return False
       End If
       If dst.Tables(0).Rows.Count >= 1 Then

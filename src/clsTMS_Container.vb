@@ -27,9 +27,9 @@ Public Class clsTMS_Container
             ' through.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.TrueResult
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.FalseResult
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         typTMS_Container.ID = .Item("ID")
                         typTMS_Container.ContainerNo = .Item("ContainerNo").ToString
@@ -43,7 +43,7 @@ Public Class clsTMS_Container
                         typTMS_Container.ConsignmentID = .Item("ConsignmentID")
                     End With
 
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             End Select
@@ -122,7 +122,7 @@ Public Class clsTMS_Container
                 typContainerTracking.SenderReceiverID = typTMS_Container._SenderReceiverID
                 ' The first tracking status is read from the CONTAINER_TRACKING_STATUS parameter
                 ' rather than fixed in code.
-                typContainerTracking.StatusID = clsParamVar.GetID(typConnection, "CONTAINER_TRACKING_STATUS", 3, ManageParameters.ReturnTypes.Text, False)
+                typContainerTracking.StatusID = clsParamVar.GetID(typConnection, "CONTAINER_TRACKING_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False)
                 ' Now is the client clock, while the container's CreatedDate comes from getdate()
                 ' on the server. The two times can differ.
                 typContainerTracking.ArrivedDate = Now
@@ -541,7 +541,7 @@ Public Class clsTMS_Container
             Dim sSQL As String
             sSQL = ""
 
-            If eSearch <> eSearchField.GetByID Then
+            If eSearch <> eSearchField.ID Then
                 ' TOP 2 is enough to tell a unique match from an ambiguous one without reading
                 ' every match.
                 sSQL += " SELECT TOP 2 * FROM ("
@@ -553,16 +553,16 @@ Public Class clsTMS_Container
             sSQL += "  ,[TMS_Container].[Description] "
             sSQL += " FROM [TMS_Container] "
 
-            If eSearch = eSearchField.GetByID Then
+            If eSearch = eSearchField.ID Then
                 sSQL += " WHERE [TMS_Container].[ID] = " & lID
             Else
                 sSQL += " ) As [TMS_Container] "
                 sSQL += " WHERE "
                 Select Case eSearch
-                    Case eSearchField.GetByField1
+                    Case eSearchField.Code
                         sSQL += " ContainerNo = " & chlHandler.DatabaseObject.Str2SQL(sContainerNo)
 
-                    Case eSearchField.GetByField2
+                    Case eSearchField.Description
                         sSQL += " Description = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
 
                 End Select
@@ -572,15 +572,15 @@ Public Class clsTMS_Container
             Dim dsData As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.TrueResult
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
 
-                Case DBConnector.TrueFalseErrorType.FalseResult
+                Case DBConnector.TrueFalseErrorType.False
                     ' For example, two containers sharing a Description return two rows. The
                     ' lookup then gives False and leaves the outputs unchanged.
                     If dsData.Tables(0).Rows.Count > 1 Then Return False

@@ -12,14 +12,14 @@ Public Class clsTMS_Depot
     ''' lRow selects the row to read. On an empty dataset or an error, a new unfilled object is
     ''' returned, and callers test ID &gt; 0 to tell a hit.
     ''' </summary>
-    Public Shared Function Populate_TMS_Depot(ByVal dstDataset As Data.DataSet, ByVal typConnection As ICS_Security.clsConnectionVars, Optional ByVal lRow As Long = 0) As cls_TMS_Depot
+    Public Shared Function Populate_TMS_Depot(ByVal dstDataset As Data.DataSet, ByVal typConnection As clsConnectionVars, Optional ByVal lRow As Long = 0) As cls_TMS_Depot
 
         Dim typTMS_Depot As New cls_TMS_Depot
 
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case DBConnector.TrueFalseErrorType.NoErrors
+                Case DBConnector.TrueFalseErrorType.False
 
                     With dstDataset.Tables(0).Rows(lRow)
 
@@ -44,7 +44,7 @@ Public Class clsTMS_Depot
 
                     End With
 
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
             End Select
@@ -62,7 +62,7 @@ Public Class clsTMS_Depot
 
 #Region " Update "
 
-    Public Shared Function GetSQL_Update_TMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As ICS_Security.clsConnectionVars) As String
+    Public Shared Function GetSQL_Update_TMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQL As String = ""
 
@@ -114,7 +114,7 @@ Public Class clsTMS_Depot
 
     End Function
 
-    Public Shared Function GetSQL_Update_TMS_Depot_NonML(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As ICS_Security.clsConnectionVars) As String
+    Public Shared Function GetSQL_Update_TMS_Depot_NonML(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQL As String = ""
 
@@ -161,7 +161,7 @@ Public Class clsTMS_Depot
 
 #Region " Insert "
 
-    Public Shared Function GetSQL_Insert_TMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As ICS_Security.clsConnectionVars) As String
+    Public Shared Function GetSQL_Insert_TMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQL As String = ""
 
@@ -230,7 +230,7 @@ Public Class clsTMS_Depot
     ''' <summary>
     ''' Removes only the TMS_Depot row, matched by ID. Nothing else is deleted here.
     ''' </summary>
-    Public Shared Function GetSQL_Delete_TMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As ICS_Security.clsConnectionVars) As String
+    Public Shared Function GetSQL_Delete_TMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQL As String = ""
 
@@ -253,7 +253,7 @@ Public Class clsTMS_Depot
 
 #Region " Get SQL "
 
-    Public Shared Function GetSQL_TMS_Depot(ByVal sCondition As String, ByVal typConnection As ICS_Security.clsConnectionVars) As String
+    Public Shared Function GetSQL_TMS_Depot(ByVal sCondition As String, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQL As String = ""
 
@@ -308,7 +308,7 @@ Public Class clsTMS_Depot
 
 #Region " User Functions "
 
-    Public Shared Function IsExist_TMS_Depot(ByVal sCode As String, ByVal typConnection As ICS_Security.clsConnectionVars, Optional ByVal lExceptID As Long = 0) As Boolean
+    Public Shared Function IsExist_TMS_Depot(ByVal sCode As String, ByVal typConnection As clsConnectionVars, Optional ByVal lExceptID As Long = 0) As Boolean
 
         Dim blnReturn As Boolean = False
 
@@ -332,7 +332,7 @@ Public Class clsTMS_Depot
 
 #Region " Save/Insert "
 
-    Public Shared Function UpdateTMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As ICS_Security.clsConnectionVars) As Boolean
+    Public Shared Function UpdateTMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As clsConnectionVars) As Boolean
 
         Dim bReturn As Boolean = False
 
@@ -398,7 +398,7 @@ Public Class clsTMS_Depot
 
     End Function
 
-    Public Shared Function InsertTMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As ICS_Security.clsConnectionVars) As Boolean
+    Public Shared Function InsertTMS_Depot(ByVal typTMS_Depot As cls_TMS_Depot, ByVal typConnection As clsConnectionVars) As Boolean
 
         Dim bReturn As Boolean = False
 
@@ -472,7 +472,7 @@ Public Class clsTMS_Depot
     ''' Only builds SQL. The returned fragment is appended to the caller's batch and is executed
     ''' there.
     ''' </summary>
-    Public Shared Function SaveEmails(ByVal typDepot As cls_TMS_Depot, ByVal typConnection As ICS_Security.clsConnectionVars) As String
+    Public Shared Function SaveEmails(ByVal typDepot As cls_TMS_Depot, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQL As String = ""
 
@@ -506,7 +506,7 @@ Public Class clsTMS_Depot
 
     End Function
 
-    Public Shared Function SaveTelephoneNumbers(ByVal typDepot As cls_TMS_Depot, ByVal typConnection As ICS_Security.clsConnectionVars) As String
+    Public Shared Function SaveTelephoneNumbers(ByVal typDepot As cls_TMS_Depot, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQL As String = ""
 
@@ -542,7 +542,7 @@ Public Class clsTMS_Depot
     ''' Delegates to the string overload with a WHERE on ID. A missing depot yields an unfilled
     ''' object.
     ''' </summary>
-    Public Shared Function GetTMS_Depot(ByVal lDepotID As Long, ByVal typConnection As ICS_Security.clsConnectionVars, Optional ByVal bHeaderOnly As Boolean = False) As cls_TMS_Depot
+    Public Shared Function GetTMS_Depot(ByVal lDepotID As Long, ByVal typConnection As clsConnectionVars, Optional ByVal bHeaderOnly As Boolean = False) As cls_TMS_Depot
 
         'Return a filled TMS_Depot object
 
@@ -564,7 +564,7 @@ Public Class clsTMS_Depot
     ''' Only the first returned row is used. bHeaderOnly skips loading the branch, address,
     ''' telephones and e-mails.
     ''' </summary>
-    Public Shared Function GetTMS_Depot(ByVal sSearchClause As String, ByVal typConnection As ICS_Security.clsConnectionVars, Optional ByVal bHeaderOnly As Boolean = False) As cls_TMS_Depot
+    Public Shared Function GetTMS_Depot(ByVal sSearchClause As String, ByVal typConnection As clsConnectionVars, Optional ByVal bHeaderOnly As Boolean = False) As cls_TMS_Depot
 
         'Return a filled TMS_Depot object
 
@@ -581,7 +581,7 @@ Public Class clsTMS_Depot
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 
-                Case DBConnector.TrueFalseErrorType.NoErrors
+                Case DBConnector.TrueFalseErrorType.False
 
                     typTMS_Depot = Populate_TMS_Depot(dstDataset, typConnection, 0)
 
@@ -599,7 +599,7 @@ Public Class clsTMS_Depot
 
                     End With
 
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
             End Select
@@ -612,7 +612,7 @@ Public Class clsTMS_Depot
 
     End Function
 
-    Public Shared Function GetSQL_DepotFromPickupDeliveryArea(ByVal lPickupDeliveryAreaID As Long, ByVal typConnection As ICS_Security.clsConnectionVars) As String
+    Public Shared Function GetSQL_DepotFromPickupDeliveryArea(ByVal lPickupDeliveryAreaID As Long, ByVal typConnection As clsConnectionVars) As String
 
         Dim sSQL As String = ""
 
@@ -652,7 +652,7 @@ Public Class clsTMS_Depot
     ''' <summary>
     ''' Returns 0 when neither link finds a depot.
     ''' </summary>
-    Public Shared Function GetDepotIDFromPickupDeliveryArea(ByVal lPickupDeliveryAreaID As Long, ByVal typConnection As ICS_Security.clsConnectionVars) As Long
+    Public Shared Function GetDepotIDFromPickupDeliveryArea(ByVal lPickupDeliveryAreaID As Long, ByVal typConnection As clsConnectionVars) As Long
 
         Dim lReturn As Long = 0
 
@@ -670,12 +670,12 @@ Public Class clsTMS_Depot
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 
-                Case DBConnector.TrueFalseErrorType.NoErrors
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' Populate_TMS_Depot reads columns by base-table name, which D.* supplies.
                     lReturn = Populate_TMS_Depot(dstDataset, typConnection, 0).ID
 
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
             End Select
@@ -703,7 +703,7 @@ Public Class clsTMS_Depot
             Dim sSQL As String = ""
 
             Dim dstData As Data.DataSet
-            Dim typConnection As ICS_Security.clsConnectionVars
+            Dim typConnection As clsConnectionVars
 
             Dim typManageParameters As New ManageParameters.clsManageParameters
             typManageParameters.CentralHandler = chlHandler
@@ -745,15 +745,15 @@ Public Class clsTMS_Depot
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstData)
 
-                Case DBConnector.TrueFalseErrorType.ErrorOccured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     GetDetails = False
                 Exit Function
                 ' IsTrue means the query found no rows.
-                Case DBConnector.TrueFalseErrorType.IsTrue
+                Case DBConnector.TrueFalseErrorType.True
                     GetDetails = False
                 Exit Function
-                Case DBConnector.TrueFalseErrorType.NoErrors
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' More than one depot shares this code or name, so no single match is reported
                     ' and the ByRef values are left unchanged.

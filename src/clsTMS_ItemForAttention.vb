@@ -15,8 +15,8 @@ Public Class clsTMS_ItemForAttention
 
         Try
             Dim eDatasetEmpty As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If eDatasetEmpty <> TrueFalseErrorType._Error Then
-                If eDatasetEmpty = TrueFalseErrorType._False Then
+            If eDatasetEmpty <> TrueFalseErrorType.Error Then
+                If eDatasetEmpty = TrueFalseErrorType.False Then
                     ' lRow counts from 0 and must be below the row count of the first table.
                     ' Any other rows are ignored.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -326,13 +326,13 @@ Public Class clsTMS_ItemForAttention
                 Select Case prmParam.NumField1
                     Case 5
                         ' When completed, set status on Tyre Repair to 'Completed' (1)
-                        Dim lRepairCompleted As Long = typConnection.prmParameters.GetParamID("REPAIRS_ITEM_STATUS", SearchParam_Types._NumField1, 1, SearchParam_SortByTypes._ID)
+                        Dim lRepairCompleted As Long = typConnection.prmParameters.GetParamID("REPAIRS_ITEM_STATUS", SearchParam_Types.NumField1, 1, SearchParam_SortByTypes.ID)
                         sSQL &= "   , [StatusID] = " & lRepairCompleted
                         sSQL &= "   , [CompletedDate] = " & typConnection.dbcConnector.Date2SQL(dteCompletedDate)
 
                     Case 7
                         ' When Cancelled,  TYREREPAIR should be reset back to 'Entered' status so it can be used for another job.
-                        Dim lTyreRepairStatusID As Long = typConnection.prmParameters.GetParamID("REPAIRS_ITEM_STATUS", SearchParam_Types._NumField1, 0, SearchParam_SortByTypes._ID)
+                        Dim lTyreRepairStatusID As Long = typConnection.prmParameters.GetParamID("REPAIRS_ITEM_STATUS", SearchParam_Types.NumField1, 0, SearchParam_SortByTypes.ID)
                         sSQL &= "   , [StatusID] = " & lTyreRepairStatusID
                         sSQL &= "   , [CompletedDate] = NULL "
                         sSQL &= "   , [JobID] = 0 "

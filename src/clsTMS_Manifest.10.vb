@@ -21,8 +21,8 @@ Partial Public Class clsTMS_Manifest
             sSQL &= " INNER JOIN CustomerOrder ON CustomerOrder.ID = TMS_Consignment.CustomerOrderID "
             sSQL &= " WHERE TMS_ManifestLine.ManifestID = " & lManifestID
             ' Every order whose status is not one of these two is returned and reported.
-            sSQL &= " AND CustomerOrder.OperationalStatusID NOT IN( " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", clsCustomerOrder.e_PhysicalStatus.Physical_Cancelled, ManageParameters.ReturnTypes.enId)
-            sSQL &= ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", clsCustomerOrder.e_PhysicalStatus.Physical_Failed_Courier_Pickup, ManageParameters.ReturnTypes.enId)
+            sSQL &= " AND CustomerOrder.OperationalStatusID NOT IN( " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", clsCustomerOrder.e_PhysicalStatus.Physical_Cancelled, ManageParameters.ReturnTypes.NumField1)
+            sSQL &= ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", clsCustomerOrder.e_PhysicalStatus.Physical_Failed_Courier_Pickup, ManageParameters.ReturnTypes.NumField1)
             sSQL &= ")"
             sSQL &= " GROUP BY CustomerOrder.OrderNo, CustomerOrder.BackOrderNo "
 
@@ -30,14 +30,14 @@ Partial Public Class clsTMS_Manifest
             ' FALSE_DATA means rows came back and TRUE_DATA means none did. So finding rows here
             ' is the failing case.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_DATA
+                Case DBConnector.TrueFalseErrorType.False
                     Dim sOrderList As String = ""
                     For Each rowData As DataRow In dsData.Tables(0).Rows
                         sOrderList &= "    " & rowData("OrderNo").ToString() & vbNewLine
                     Next
                     typConnection.chlHandler.LogError(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.chlHandler.GetMLMessage("clsTMS_Manifest_5", sManifestNo, sOrderList))
                     Return False
-                Case DBConnector.TrueFalseErrorType.TRUE_DATA
+                Case DBConnector.TrueFalseErrorType.True
                     Return True
                 Case Else
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
@@ -76,11 +76,11 @@ Partial Public Class clsTMS_Manifest
             sSQL &= ")"
             Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_DATA
+                Case DBConnector.TrueFalseErrorType.False
                     For Each rowData As DataRow In dsData.Tables(0).Rows
                         lstLineIDs.Add(CLng(rowData("ID")))
                     Next
-                Case DBConnector.TrueFalseErrorType.TRUE_DATA
+                Case DBConnector.TrueFalseErrorType.True
                     'no records
                 Case Else
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), vbCritical)
@@ -110,7 +110,7 @@ Partial Public Class clsTMS_Manifest
             Dim lManifestID As Long
             Dim rowTempPlanning As DataRow
             Dim trackParams As New clsTrackingParams(typConnection)
-            Dim eManifestType As clsTMS_Manifest.e_ManifestType
+            Dim eManifestType As e_ManifestType
             Dim bIsDelivery As Boolean
             Dim lMLsToRemove As New List(Of Long)
             Dim bManifestSaved As Boolean = False
@@ -121,13 +121,13 @@ Partial Public Class clsTMS_Manifest
             '! Get the manifest we want to scan onto 
             lManifestID = CLng(rowManifestQueue("ManifestID"))
             manifest = GetTMS_Manifest(lManifestID, typConnection, True)
-            Select Case clsParamVar.GetEnum(typConnection, "MANIFEST_STATUS", manifest.StatusID, ManageParameters.ReturnTypes.enId)
-                Case e_ManifestStatus.Manifest_Departed, e_ManifestStatus.Manifest_Confirmed, e_ManifestStatus.Manifest_Arrived
+            Select Case clsParamVar.GetEnum(typConnection, "MANIFEST_STATUS", manifest.StatusID, ManageParameters.ReturnTypes.NumField1)
+                Case e_ManifestStatus.InTransit, e_ManifestStatus.Confirmed, e_ManifestStatus.Arrived
                     '! If the manifest is in a state where it is not possible to de-allocate consignments from it (DEPARTED, CONFIRMED or ARRIVED) then
                     '! log an error telling the user to unlock the manifest and mark the request as processed
                     Dim sCurrentStatus As String = ""
                     Dim sUser As String = ""
-                    sCurrentStatus = clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ManageParameters.ReturnTypes.enDescription, manifest.StatusID, ManageParameters.ReturnTypes.enId)
+                    sCurrentStatus = clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ManageParameters.ReturnTypes.ID, manifest.StatusID, ManageParameters.ReturnTypes.Description)
                     sUser = clsUser.GetUserUName(CLng(rowManifestQueue("UserID")), typConnection)
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.chlHandler.GetMLMessage("clsTMS_Manifest_7", manifest.ManifestNumber, sCurrentStatus, sUser), vbCritical)
                     ' Only this branch marks the queue row processed here. A locked manifest
@@ -138,16 +138,16 @@ Partial Public Class clsTMS_Manifest
                     '   Return True so we automatically consider this as "processed"
                     Return True
 
-                Case e_ManifestStatus.Manifest_Saved
+                Case e_ManifestStatus.Proposed
                     '! If the manifest is in the SAVED state then we take a note to see if we need to unlock the manifest after processing
                     bManifestWasUnlocked = True
             End Select
 
             '! Determine if the manifest type is a delivery or line haul manifest
             If manifest.FromDepotID = manifest.ToDepotID Then
-                eManifestType = clsTMS_Manifest.e_ManifestType.Delivery
+                eManifestType = e_ManifestType.Delivery
             Else
-                eManifestType = clsTMS_Manifest.e_ManifestType.Line_Haul
+                eManifestType = e_ManifestType.Line_Haul
             End If
 
             '! Get the barcode log listing we want to process on the manifest 
@@ -156,9 +156,9 @@ Partial Public Class clsTMS_Manifest
 
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_DATA
+                Case DBConnector.TrueFalseErrorType.False
                     'process the recordset
-                Case DBConnector.TrueFalseErrorType.TRUE_DATA
+                Case DBConnector.TrueFalseErrorType.True
                     'no record
                 Case Else
                     '!Log any errors
@@ -173,7 +173,7 @@ Partial Public Class clsTMS_Manifest
                 barcodeScanLog = clsBarcodeScanLog.Populate_BarcodeScanLog(dsData, typConnection, lBarcodeRow)
                 ' The scan action only decides the branches below. Delivered consignments are
                 ' cleared for every scan.
-                bIsDelivery = (barcodeScanLog.ScanActionID = clsParamVar.GetID(typConnection, "BARCODE_SCAN_ACTION", clsBarcodeScanLog.e_BarcodeScanAction.Delivered, ManageParameters.ReturnTypes.enId))
+                bIsDelivery = (barcodeScanLog.ScanActionID = clsParamVar.GetID(typConnection, "BARCODE_SCAN_ACTION", eBarcodeScanAction.Delivery, ManageParameters.ReturnTypes.NumField1))
 
                 '! Get a DataView containing any consignments that this barcode consignment / item has previously been DELIVERED on another manifest 
                 dvDeliveries = GetDeliveredConsignmentsForBarcode(barcodeScanLog.Barcode, typConnection)
@@ -255,17 +255,17 @@ Partial Public Class clsTMS_Manifest
             ' still runs.
             If bProcessSaved = False Then
                 '! If we are auto updating the manifest to "In Transit" after scanning then set the manifest status to "In Transit"
-                If clsClientPreferences.GetClientPrefYesNo("AUTO_MANIFEST_IN_TRANSIT", typConnection) = DBConnector.YesNoType.Is_YES Then
+                If clsClientPreferences.GetClientPrefYesNo("AUTO_MANIFEST_IN_TRANSIT", typConnection) = DBConnector.YesNoType.Yes Then
                     ProcessManifestInTransitRequest(typConnection, rowManifestQueue)
                 End If
                 '! If delivered lines were removed and the alert preference is set then email an alert about the unscanned consignments
-                If bManifestSaved And clsClientPreferences.GetClientPrefYesNo("EMAILALERT_UNSCANNED_CONSIGNMENTS", typConnection) = DBConnector.YesNoType.Is_YES Then
+                If bManifestSaved And clsClientPreferences.GetClientPrefYesNo("EMAILALERT_UNSCANNED_CONSIGNMENTS", typConnection) = DBConnector.YesNoType.Yes Then
                     EmailAlertUnscannedConsignments(lManifestID, typConnection)
                 End If
             End If
 
             '! If they are using transportation sequencing by manifest line then use the line numbers to sequence the consignments
-            If clsClientPreferences.GetClientPrefYesNo("ORDER_BY_MANIFEST_LINE", typConnection) = DBConnector.YesNoType.Is_YES Then
+            If clsClientPreferences.GetClientPrefYesNo("ORDER_BY_MANIFEST_LINE", typConnection) = DBConnector.YesNoType.Yes Then
                 ResequenceManifestConsignments(lManifestID, typConnection)
             End If
 
@@ -307,7 +307,7 @@ Partial Public Class clsTMS_Manifest
             sSQL &= ") ) "
             Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_DATA
+                Case DBConnector.TrueFalseErrorType.False
                     rowReturn = dsData.Tables(0).Rows(0)
                 Case Else
                     rowReturn = Nothing
@@ -336,7 +336,7 @@ Partial Public Class clsTMS_Manifest
             sSQL &= GetSQL_InGreaterThanOutStatement(typConnection)
             Dim dsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.TRUE_DATA
+                Case DBConnector.TrueFalseErrorType.True
                     sSQL = "SELECT TRK.ID AS CurrentPlanningID, TRK.ConsignmentID, TRK.CNItemLineID, TRK.StatusID "
                     sSQL &= " FROM TMS_ConsignmentPlanning AS TRK " & vbNewLine
                     sSQL &= " INNER JOIN TMS_Consignment ON TMS_Consignment.ID = TRK.ConsignmentID AND TRK.CNItemLineID = 0 "
@@ -348,7 +348,7 @@ Partial Public Class clsTMS_Manifest
                     dsData = typConnection.dbcConnector.GetDataSet(sSQL)
             End Select
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_DATA
+                Case DBConnector.TrueFalseErrorType.False
                     rowReturn = dsData.Tables(0).Rows(0)
                 Case Else
                     rowReturn = Nothing
@@ -406,7 +406,7 @@ Partial Public Class clsTMS_Manifest
             'lets get the recordset
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_DATA
+                Case DBConnector.TrueFalseErrorType.False
                     Return New DataView(dsData.Tables(0))
                 Case Else
                     Return Nothing
@@ -432,15 +432,15 @@ Partial Public Class clsTMS_Manifest
             sSQL &= " LEFT JOIN TMS_Manifest ON TMS_Manifest.ID = ManifestLine.ManifestID " & vbNewLine
             sSQL &= " LEFT JOIN TMS_Consignment ON TMS_Consignment.ID = ManifestLine.ConsignmentID " & vbNewLine
             ' The enum is concatenated as its numeric value.
-            sSQL &= " WHERE ManifestLine.ManifestType = " & clsTMS_Manifest.e_ManifestType.Delivery & vbNewLine
+            sSQL &= " WHERE ManifestLine.ManifestType = " & e_ManifestType.Delivery & vbNewLine
             sSQL &= " AND TMS_CNItemLine.Barcode = " & typConnection.dbcConnector.Str2SQL(sBarcode) & vbNewLine
-            sSQL &= " AND TMS_Consignment.PhysicalStatusID IN (" & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", clsConsignment.e_physicalStatus.Physical_Delivery, ManageParameters.ReturnTypes.enId) & ")" & vbNewLine
+            sSQL &= " AND TMS_Consignment.PhysicalStatusID IN (" & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Delivered, ManageParameters.ReturnTypes.NumField1) & ")" & vbNewLine
             ' The caller groups rows by ConsignmentID and needs each consignment's rows to be
             ' adjacent. Removing this ORDER BY breaks that grouping.
             sSQL &= " ORDER BY ManifestLine.ConsignmentID, ManifestLine.ManifestID " & vbNewLine
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case DBConnector.TrueFalseErrorType.FALSE_DATA
+                Case DBConnector.TrueFalseErrorType.False
                     Return New DataView(dsData.Tables(0))
                 Case Else
                     Return Nothing

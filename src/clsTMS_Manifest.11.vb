@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports AdvancedTextBox
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports PV_Support
 Partial Public Class clsTMS_Manifest : Implements iGetDetails
 
@@ -60,11 +60,11 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
             'Make sure the manifest is not closed or completed
             udtTMS_Manifest = clsTMS_Manifest.GetTMS_Manifest(lManifestID, typConnection, True)
 
-            Select Case clsParamVar.GetEnum(typConnection, "MANIFEST_STATUS", udtTMS_Manifest.StatusID, GetParam.Val_From_ID)
+            Select Case clsParamVar.GetEnum(typConnection, "MANIFEST_STATUS", udtTMS_Manifest.StatusID, ReturnTypes.Value)
                 Case e_ManifestStatus.Closed, e_ManifestStatus.Completed
                     Dim sCurrentStatus As String = ""
                     Dim sUser As String = ""
-                    sCurrentStatus = clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", GetParam.ID, udtTMS_Manifest.StatusID, GetParam.Comments)
+                    sCurrentStatus = clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ReturnTypes.ID, udtTMS_Manifest.StatusID, ReturnTypes.Description)
                     sUser = clsUser.GetUserUName(CLng(rowManifestQueue("UserID")), typConnection)
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.chlHandler.GetMLMessage("clsTMS_Manifest_6", udtTMS_Manifest.ManifestNumber, sCurrentStatus, sUser), MsgBoxStyle.Critical)
@@ -73,7 +73,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
                     Return True
                 ' Only DepartedOrigin is moved to Arrived. Any other open status keeps its status,
                 ' but its barcodes are still processed.
-                Case e_ManifestStatus.DepartedOrigin
+                Case e_ManifestStatus.InTransit
                     udtTMS_Manifest.StatusID = clsTMS_Manifest.GetManifestStatusID(e_ManifestStatus.Arrived, typConnection)
                     udtTMS_Manifest.ActFinishDateTime = Now
                     udtTMS_Manifest.LastUpdated = Now
@@ -95,7 +95,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
                 bResult = True
                 udtBarcodeScanLog = clsBarcodeScanLog.Populate_BarcodeScanLog(dsBarcode, typConnection, iRow)
 
-                bIsSplitTracking = (udtBarcodeScanLog.ScanActionID = clsParamVar.GetID(typConnection, "BARCODE_SCAN_ACTION", e_BarCodeScan.Split_Tracking, GetParam.Val_From_ID))
+                bIsSplitTracking = (udtBarcodeScanLog.ScanActionID = clsParamVar.GetID(typConnection, "BARCODE_SCAN_ACTION", e_BarCodeScan.Split_Tracking, ReturnTypes.Value))
                 rowConsignmentLine = GetManifestLineDataRow(udtBarcodeScanLog.Barcode, lManifestID, typConnection)
 
                 If bIsSplitTracking Then
@@ -131,8 +131,8 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
                                 ' A Loaded or Cancelled line is delivered on its own manifest to
                                 ' that manifest's ToDepotID. It is re-attached here only if its
                                 ' destination differs from this manifest.
-                                If dvTracking.Item(0).Item("StatusID") = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Loaded, GetParam.Val_From_ID) _
-                                Or dvTracking.Item(0).Item("StatusID") = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Cancelled, GetParam.Val_From_ID) Then
+                                If dvTracking.Item(0).Item("StatusID") = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Loaded, ReturnTypes.Value) _
+                                Or dvTracking.Item(0).Item("StatusID") = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Cancelled, ReturnTypes.Value) Then
                                     bIsDelivery = (dvTracking.Item(0).Item("CNItemLineID") > 0)
                                     DeliverManifestLine(CLng(dvTracking.Item(0).Item("ManifestLineID")), CLng(dvTracking.Item(0).Item("ConsignmentID")), typConnection, CLng(Val(dvTracking.Item(0).Item("FreightTypeID").ToString)), typTracking,
                                                            CLng(dvTracking.Item(0).Item("ToDepotID")), bIsDelivery)
@@ -250,7 +250,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
             Dim alIDs As New List(Of Long)
 
             udtTMS_ManifestLine = clsManifestLine.GetTMS_ManifestLine(lManifestLineID, typConnection)
-            Select Case clsParamVar.GetEnum(typConnection, "TRACKING_STATUS", udtTMS_ManifestLine.LineStatusID, GetParam.Val_From_ID)
+            Select Case clsParamVar.GetEnum(typConnection, "TRACKING_STATUS", udtTMS_ManifestLine.LineStatusID, ReturnTypes.Value)
                 ' These statuses go through Active before Completed. Other statuses, such as
                 ' Loaded, go straight to Completed.
                 Case e_TrackingStatus.Default_Status, e_TrackingStatus.Active, e_TrackingStatus.Completed, e_TrackingStatus.Cancelled, e_TrackingStatus.Scan_On_To_Close_Depot
@@ -274,7 +274,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
                 dsCheck = typConnection.dbcConnector.GetDataSet(sSql)
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCheck)
-                    Case TrueFalseErrorType.TrueValue
+                    Case TrueFalseErrorType.True
                     Case TrueFalseErrorType.[Error]
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
@@ -292,10 +292,10 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
 
                         If lManifestToDepotID = lManifestDepotID Then
 
-                            bResult = clsConsignment.UpdateConsigmmentStatus(lConsignmentID, eConsignOperStatus.Arrived, typConnection, eConsignFinStatus.No_Change_Status, False)
+                            bResult = clsConsignment.UpdateConsigmmentStatus(lConsignmentID, eConsignOperStatus.Arrived, typConnection, eConsignFinStatus.NoChange, False)
 
                             ' Auto delivery runs only after the Arrived update succeeded.
-                            If bResult And dsCheck.Tables(0).Rows(0)("AutoDelivery") = DBConnector.YesNoType.YesValue Then
+                            If bResult And dsCheck.Tables(0).Rows(0)("AutoDelivery") = DBConnector.YesNoType.Yes Then
 
                                 ' Get Consigment item lines from the source depot
                                 sSql = "SELECT TMS_CNItemLine.ID FROM TMS_CNItemLine "
@@ -307,7 +307,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
                                 ' With no item lines alIDs stays empty, and the destination SQL is
                                 ' still built and run.
                                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCheck)
-                                    Case TrueFalseErrorType.TrueValue
+                                    Case TrueFalseErrorType.True
                                     Case TrueFalseErrorType.Error
                                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                                         Return False
@@ -328,7 +328,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
 
                                 bResult = typConnection.dbcConnector.ExecTransaction(sSql)
                                 If bResult Then
-                                    bResult = clsConsignment.UpdateConsigmmentStatus(lConsignmentID, eConsignOperStatus.Delivered, typConnection, eConsignFinStatus.No_Change_Status)
+                                    bResult = clsConsignment.UpdateConsigmmentStatus(lConsignmentID, eConsignOperStatus.Delivered, typConnection, eConsignFinStatus.NoChange)
                                 End If
                                 If bResult Then
                                     bResult = typConnection.dbcConnector.CommitTransaction
@@ -374,7 +374,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
 
             ' Both sides go through Val, so a non-numeric setting compares as 0.
             If Val(_typManifestDefaults.GetValue("EMAILALERT_UNSCANNED_CONSIGNMENTS",
-                clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YesValue, GetParam.ID)) Then
+                clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID)) Then
                 Using udtConNotScanned As New clsEmailLog.ManifestNonScannedAlert(typConnection)
                     udtConNotScanned.EmailConsignmentNonScannedAlert(lManifestID)
                 End Using
@@ -403,7 +403,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
             If _typManifestDefaults Is Nothing Then _typManifestDefaults = New clsDefaultValueVar(typConnection, "MANIFEST")
 
             If Val(_typManifestDefaults.GetValue("EMAIL_CONSIGNMENT_AUDITLOG",
-                clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.YesValue, GetParam.ID)) Then
+                clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID)) Then
                 Using udtConAudit As New clsEmailLog.ConsignmentAuditLog(typConnection)
                     udtConAudit.EmailConsignmentAuditLog(lManifestQueueID)
                 End Using
@@ -439,7 +439,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCheck)
                 ' bResult only becomes True when an UPDATE batch runs and succeeds. A manifest
                 ' with no lines, or one already in order, returns False.
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.[Error]
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else
@@ -506,11 +506,11 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
             sSql = sSql & " ORDER BY " & vbNewLine
 
 
-            If clsClientPreferences.GetClientPrefYesNo("ORDER_BY_MANIFEST_LINE", typConnection) = DBConnector.YesNoType.YesValue Then
+            If clsClientPreferences.GetClientPrefYesNo("ORDER_BY_MANIFEST_LINE", typConnection) = DBConnector.YesNoType.Yes Then
                 ' ML.ID is unique, so putting it first makes every later sort key irrelevant. The
                 ' ascending preference wins when both are set.
                 sSql = sSql & " " & vbTab & " ML.ID, " & vbNewLine
-            ElseIf clsClientPreferences.GetClientPrefYesNo("ORDER_BY_MANIFEST_LINE_DESC", typConnection) = DBConnector.YesNoType.YesValue Then
+            ElseIf clsClientPreferences.GetClientPrefYesNo("ORDER_BY_MANIFEST_LINE_DESC", typConnection) = DBConnector.YesNoType.Yes Then
                 sSql = sSql & " " & vbTab & " ML.ID DESC, " & vbNewLine
             End If
 

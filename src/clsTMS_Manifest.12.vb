@@ -57,11 +57,11 @@ Partial Public Class clsTMS_Manifest
                     strSQL = "SELECT PhysicalStatusID FROM TMS_Consignment WHERE ID = " & lConsignmentID
                     Dim dsStatus As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
                     Select Case typConnection.dbcConnector.DatasetIsEmpty(dsStatus)
-                        Case enumTrueFalseError.enumError
+                        Case TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                             Return False
 
-                        Case enumTrueFalseError.enumFalse
+                        Case TrueFalseErrorType.False
                             Select Case clsParamVar.GetEnum(typConnection, "CONSIGN_OPER_STATUS", dsStatus.Tables(0).Rows(0)("PhysicalStatusID"), ManageParameters.ReturnTypes.NumField1, False)
                                 ' Statuses are matched on NumField1 of CONSIGN_OPER_STATUS, not on
                                 ' the stored ID. A missing consignment or any other value leaves
@@ -188,9 +188,9 @@ Partial Public Class clsTMS_Manifest
 
             Dim typMCData As cls_TMS_ManifestConsignmentCost
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
-                Case enumTrueFalseError.enumError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case enumTrueFalseError.enumFalse
+                Case TrueFalseErrorType.False
                     For Each drwThisData As DataRow In dsData.Tables(0).Rows
                         typMCData = New cls_TMS_ManifestConsignmentCost()
                         typMCData.ID = drwThisData("ID")
@@ -259,7 +259,7 @@ Partial Public Class clsTMS_Manifest
             Dim strSQL As String
             strSQL = clsBarcodeScanLog.GetSQL_BarcodeScanLog(typConnection, "WHERE ManifestQueueID = " & lManifestQueueID)
             Dim dsBSL As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
-            If typConnection.dbcConnector.DatasetIsEmpty(dsBSL) = enumTrueFalseError.enumError Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsBSL) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return False
             End If
@@ -283,7 +283,7 @@ Partial Public Class clsTMS_Manifest
                     strSQL &= " INNER JOIN TMS_CNItemLine ON TMS_ConsignmentLine.ID = TMS_CNItemLine.ConsignmentLineID "
                     strSQL &= " WHERE TMS_CNItemLine.Barcode = " & typConnection.dbcConnector.Str2SQL(typBarcodeScanLog.Barcode)
                     dsCN = typConnection.dbcConnector.GetDataSet(strSQL)
-                    If typConnection.dbcConnector.DatasetIsEmpty(dsCN) <> enumTrueFalseError.enumError Then
+                    If typConnection.dbcConnector.DatasetIsEmpty(dsCN) <> TrueFalseErrorType.Error Then
                         ' A barcode that matches no consignment skips only this scan.
                         If dsCN.Tables(0).Rows.Count = 0 Then
                             Continue For
@@ -329,7 +329,7 @@ Partial Public Class clsTMS_Manifest
                 strSQL &= " LEFT JOIN TMS_Manifest ON TMS_ManifestLine.ManifestID = TMS_Manifest.ID AND TMS_Manifest.FromDepotID <> TMS_Manifest.ToDepotID "
                 strSQL &= " WHERE TMS_Consignment.ID = " & intConsignmentID & " "
                 dsCN = typConnection.dbcConnector.GetDataSet(strSQL)
-                If typConnection.dbcConnector.DatasetIsEmpty(dsCN) <> enumTrueFalseError.enumError Then
+                If typConnection.dbcConnector.DatasetIsEmpty(dsCN) <> TrueFalseErrorType.Error Then
                     ' No row means intConsignmentID matched nothing, for example 0 when the
                     ' manifest line was not found. Returning True here also stops the remaining
                     ' scan rows.
@@ -429,9 +429,9 @@ Partial Public Class clsTMS_Manifest
             Dim dsManLine As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsManLine)
-                Case enumTrueFalseError.enumError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case enumTrueFalseError.enumFalse
+                Case TrueFalseErrorType.False
                     intLineID = CInt(dsManLine.Tables(0).Rows(0).Item("ID"))
 
             End Select

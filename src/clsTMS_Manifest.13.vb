@@ -8,7 +8,7 @@ Imports ICSGrid
 Imports ManageParameters
 
 Partial Public Class clsTMS_Manifest
-    Inherits AdvancedTextBox.iGetDetails
+    Implements AdvancedTextBox.iGetDetails
 
     Public Enum e_OperatorType
         NOT_EQUAL = 1
@@ -39,14 +39,14 @@ Partial Public Class clsTMS_Manifest
                 Dim objSub As New clsSubcontractor
 
                 typManifest = GetTMS_Manifest(lManifestID, typConnection, True)
-                objSub.GetDetails(typManifest.SubcontractorID, sSearch, , , , , typConnection.chlHandler)
+                objSub.GetDetails(typManifest.SubcontractorID, sSearch, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
                 sbSQL.Append("SELECT TaskSchedule.ID FROM TaskSchedule ")
                 sbSQL.AppendLine("INNER JOIN TaskScheduleConfig ON TaskScheduleConfig.TaskScheduleID = TaskSchedule.ID ")
 
-                sbSQL.AppendLine(" WHERE TaskSchedule.TaskID = " & clsParamVar.GetID(typConnection, "TASKSCHEDULE", 94, clsTaskSchedule.e_ReturnParam.Name, False))
+                sbSQL.AppendLine(" WHERE TaskSchedule.TaskID = " & clsParamVar.GetID(typConnection, "TASKSCHEDULE", 94, ReturnTypes.NumField1, False))
                 sbSQL.Append("AND TaskScheduleConfig.TaskConfigID = ")
-                sbSQL.AppendLine(clsParamVar.GetNumericValue(typConnection, "TASKSCHEDULECONFIG", clsTaskScheduleConfig.e_ReturnParam.Value, "SUBCONTRACTOR_CODE", clsTaskConfig.e_ReturnParam.Name, False, False))
+                sbSQL.AppendLine(clsParamVar.GetNumericValue(typConnection, "TASKSCHEDULECONFIG", ReturnTypes.Value, "SUBCONTRACTOR_CODE", ReturnTypes.NumField1, False, False))
                 sbSQL.AppendLine(" AND TaskScheduleConfig.ConfigValue = " & typConnection.dbcConnector.Str2SQL(sSearch))
 
                 dsTaskSchedule = typConnection.dbcConnector.GetDataSet(sbSQL.ToString)
@@ -65,7 +65,7 @@ Partial Public Class clsTMS_Manifest
                         ' the folder.
                         For Each typTaskScheduleConfig As cls_TaskScheduleConfig In typTaskScheduleConfig_Lines
 
-                            Dim sConfigName As String = clsParamVar.GetValue(typConnection, "TASKSCHEDULECONFIG", 6, typTaskScheduleConfig.TaskConfigID, ReturnTypes.rtTextType, False, False)
+                            Dim sConfigName As String = clsParamVar.GetValue(typConnection, "TASKSCHEDULECONFIG", 6, typTaskScheduleConfig.TaskConfigID, ReturnTypes.Description, False, False)
 
                             If sConfigName = "FILE_PREFIX" Then
                                 sFileName = typTaskScheduleConfig.ConfigValue
@@ -112,7 +112,7 @@ Partial Public Class clsTMS_Manifest
 
                 Dim lExportFormatID As Long
 
-                lExportFormatID = clsParamVar.GetNumericValue(typConnection, "MANIFEST_EXPORT_FORMAT", clsParamType.e_ReturnParam.Value, sFileFormat, clsParamVar.e_ReturnParam.Name, False, False)
+                lExportFormatID = clsParamVar.GetNumericValue(typConnection, "MANIFEST_EXPORT_FORMAT", ReturnTypes.Value, sFileFormat, ReturnTypes.NumField1, False, False)
 
                 sGridReference = clsGridInfo.GetSQLStatement("WHERE ID = " & lExportFormatID, typConnection).Name
             Else

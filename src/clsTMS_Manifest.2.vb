@@ -22,13 +22,13 @@ Partial Public Class clsTMS_Manifest
             sSQL &= " ( " & vbNewLine
             sSQL &= "     C.[DeliveryDepotID] = TRK.[LocationReferenceID] " & vbNewLine
             sSQL &= "     AND " & vbNewLine
-            sSQL &= "     TRK.[LocationReferenceTypeID] IN( " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 2, ReturnTypes.secglCode)
-            sSQL &= ", " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 3, ReturnTypes.secglCode) & ")" & vbNewLine
+            sSQL &= "     TRK.[LocationReferenceTypeID] IN( " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 2, ReturnTypes.NumField1)
+            sSQL &= ", " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 3, ReturnTypes.NumField1) & ")" & vbNewLine
             sSQL &= "     AND " & vbNewLine
             sSQL &= "     TRK.[LocationReferenceID] = " & lManifestFromDepotID & vbNewLine
             sSQL &= "     AND " & vbNewLine
-            sSQL &= "     [TRK].[StatusID] IN (" & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 21, ReturnTypes.secglCode)
-            sSQL &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 20, ReturnTypes.secglCode) & ")" & vbNewLine
+            sSQL &= "     [TRK].[StatusID] IN (" & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 21, ReturnTypes.NumField1)
+            sSQL &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 20, ReturnTypes.NumField1) & ")" & vbNewLine
             sSQL &= "    AND " & GetSQL_InGreaterThanOutStatement(typConnection)
             sSQL &= " ) " & vbNewLine
 

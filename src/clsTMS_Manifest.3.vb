@@ -149,10 +149,10 @@ Partial Public Class clsTMS_Manifest
             ' The location type and both status IDs are looked up while the text is built and are
             ' embedded as literals. The statement does not see parameter changes made after it was
             ' built.
-            sSQL &= "   ,PRV.[StatusID] = CASE WHEN PRV.LocationReferenceTypeID = " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 1, ReturnValue, False) & " THEN " & vbNewLine
-            sSQL &= "           " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 1, ReturnValue, False) & vbNewLine
+            sSQL &= "   ,PRV.[StatusID] = CASE WHEN PRV.LocationReferenceTypeID = " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 1, ReturnTypes.Value, False) & " THEN " & vbNewLine
+            sSQL &= "           " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 1, ReturnTypes.Value, False) & vbNewLine
             sSQL &= "   ELSE " & vbNewLine
-            sSQL &= "           " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 3, ReturnValue, False) & vbNewLine
+            sSQL &= "           " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 3, ReturnTypes.Value, False) & vbNewLine
             sSQL &= "   END" & vbNewLine
             sSQL &= " FROM [TMS_ConsignmentPlanning] AS [PRV] "
             sSQL &= " INNER JOIN [TMS_ManifestLine] AS [MTRK] ON PRV.ID = MTRK.PrevPlanningID "
@@ -209,13 +209,13 @@ Partial Public Class clsTMS_Manifest
             sSQL &= "   ,PRV.[StatusID] = CASE WHEN MTRK.ManifestType = " & e_ManifestType.Pickup & " THEN " & vbNewLine
             sSQL &= "       " & typTrackingParams.PickupStatusID & vbNewLine
             sSQL &= "    WHEN MTRK.ManifestType = " & e_ManifestType.Return_ & " THEN " & vbNewLine
-            sSQL &= "       " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 16, ReturnValue, False)
+            sSQL &= "       " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 16, ReturnTypes.Value, False)
             sSQL &= "    WHEN MTRK.ManifestType = " & e_ManifestType.TransferOut & " THEN " & vbNewLine
-            sSQL &= "       " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 19, ReturnValue, False)
+            sSQL &= "       " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 19, ReturnTypes.Value, False)
             sSQL &= "    WHEN MTRK.ManifestType = " & e_ManifestType.TransferIn & " THEN " & vbNewLine
-            sSQL &= "       " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 21, ReturnValue, False)
+            sSQL &= "       " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 21, ReturnTypes.Value, False)
             sSQL &= "    WHEN MTRK.ManifestType = " & e_ManifestType.Depot & " THEN " & vbNewLine
-            sSQL &= "       " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 20, ReturnValue, False)
+            sSQL &= "       " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 20, ReturnTypes.Value, False)
             sSQL &= "    WHEN MTRK.LineStatusID = " & typTrackingParams.ActiveStatusID & " THEN " & vbNewLine
             sSQL &= "       " & typTrackingParams.ReadyStatusID
             sSQL &= "    ELSE " & vbNewLine
@@ -410,7 +410,7 @@ Partial Public Class clsTMS_Manifest
             sSQL &= " UPDATE TMS_Consignment " & vbNewLine
             ' The status ID is looked up while the text is built. Only direct-delivery lines are
             ' changed.
-            sSQL &= "   SET PhysicalStatusID = " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 2, ReturnValue, False) & vbNewLine
+            sSQL &= "   SET PhysicalStatusID = " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 2, ReturnTypes.Value, False) & vbNewLine
             sSQL &= " FROM TMS_ManifestLine AS MTRK " & vbNewLine
             sSQL &= " INNER JOIN TMS_Consignment ON TMS_Consignment.ID = MTRK.ConsignmentID " & vbNewLine
             sSQL &= " LEFT JOIN TMS_ConsignmentContainer ON TMS_ConsignmentContainer.CNItemLineID = MTRK.CNItemLineID "

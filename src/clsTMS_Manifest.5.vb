@@ -437,7 +437,7 @@ Partial Public Class clsTMS_Manifest
                 ' Without an outer transaction the batch goes through CompleteTransaction;
                 ' inside one it runs with ExecSQL on the caller's connector.
                 If bWithinTransaction = False Then
-                    Return CompleteTransaction(typConnection, strSQL)
+                    Return clsCommonFunctions.CompleteTransaction(typConnection, strSQL)
                 Else
                     Return typConnection.dbcConnector.ExecSQL(strSQL)
                 End If
@@ -490,7 +490,7 @@ Partial Public Class clsTMS_Manifest
             typManifest._TruckRegistrationNo = typTruck.RegistrationNo
             typManifest._TruckVehicleType = clsVehicleType.GetTMS_VehicleType(typTruck.VehicleTypeID, typConnection).Description
 
-            strLicName = typConnection.prmParameters.GetParamID("LICENSE_TYPE", SearchParam_Types.EQUAL_TO_INC_BLANK, typTruck.LicenseTypeRequiredID)
+            strLicName = typConnection.prmParameters.GetParamID("LICENSE_TYPE", SearchParam_Types.ID, typTruck.LicenseTypeRequiredID)
 
             typManifest._TruckLicenceTypeRequired = strLicName
             typManifest._TruckWeightCapacity = typTruck.WeightCapacity

@@ -1,6 +1,6 @@
 Imports System.Reflection
 Imports CentralHandlerLibrary.Handler
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports ICSharpCode.SharpZipLib.Zip.Compression
 
 Partial Public Class clsTMS_Manifest
@@ -9,10 +9,10 @@ Partial Public Class clsTMS_Manifest
     Public Shared Function Populate_TMS_Manifests(dstDataset As DataSet, typConnection As clsConnectionVars) As List(Of cls_TMS_Manifest)
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                     ' An empty dataset returns Nothing, not an empty list.
                     Return Nothing
-                Case TrueFalseErrorType.ERRORED
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Case Else
@@ -37,9 +37,9 @@ Partial Public Class clsTMS_Manifest
         Dim typTMS_Manifest As New cls_TMS_Manifest
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                     Return Nothing
-                Case TrueFalseErrorType.ERRORED
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Case Else
@@ -143,10 +143,10 @@ Partial Public Class clsTMS_Manifest
             sSQL = GetSQL_TMS_Manifest(sSearchClause, typConnection)
             dstDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                     ' No matching row and any exception both give Nothing.
                     Return Nothing
-                Case TrueFalseErrorType.ERRORED
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return Nothing
                 Case Else
@@ -180,9 +180,9 @@ Partial Public Class clsTMS_Manifest
             sSQL = "SELECT ID FROM TMS_Manifest WHERE ManifestNo = " & typConnection.dbcConnector.Str2SQL(sManifestNo)
             Dim dstDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-                Case TrueFalseErrorType.TRUE
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.ERRORED
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case Else
@@ -335,7 +335,7 @@ Partial Public Class clsTMS_Manifest
                 ' When the new status equals the ID that clsParamVar.GetID returns for
                 ' MANIFEST_STATUS, the sub-manifests of this manifest are cancelled as part of the
                 ' same save.
-                If typTMS_Manifest.StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", -1, ManageParameters.ReturnTypes.Current, False) Then
+                If typTMS_Manifest.StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", -1, ManageParameters.ReturnTypes.NumField1, False) Then
                     bolReturn = clsTMS_Manifest.CancelSubManifestByParentManifestID(typTMS_Manifest.ID, typConnection, True)
                 End If
             End If

@@ -45,7 +45,7 @@ Partial Public Class clsTMS_Manifest
             If bUseExternalTxn Then
                 bComplete = typConnection.dbcConnector.ExecTransaction(sSQL)
             Else
-                bComplete = CommonLibrary.clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+                bComplete = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
             End If
 
             ' This runs after the write whatever bComplete is, and it receives only the first
@@ -92,7 +92,7 @@ Partial Public Class clsTMS_Manifest
             If bUseExternalTxn Then
                 bComplete = typConnection.dbcConnector.ExecTransaction(sSQL)
             Else
-                bComplete = CommonLibrary.clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+                bComplete = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
             End If
 
         Catch ex As Exception
@@ -131,7 +131,7 @@ Partial Public Class clsTMS_Manifest
             If bUseExternalTxn Then
                 bComplete = typConnection.dbcConnector.ExecTransaction(sSQL)
             Else
-                bComplete = CommonLibrary.clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+                bComplete = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
             End If
 
         Catch ex As Exception
@@ -170,7 +170,7 @@ Partial Public Class clsTMS_Manifest
             If bUseExternalTxn Then
                 bComplete = typConnection.dbcConnector.ExecTransaction(sSQL)
             Else
-                bComplete = CommonLibrary.clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+                bComplete = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
             End If
 
         Catch ex As Exception
@@ -210,10 +210,10 @@ Partial Public Class clsTMS_Manifest
             dsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTemp)
-                Case DBConnector.TrueFalseErrorType.Error_Insert
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                             typConnection.dbcConnector.GetErrorException)
-                Case DBConnector.TrueFalseErrorType.Not_Empty
+                Case DBConnector.TrueFalseErrorType.False
                     sManifestNo = dsTemp.Tables(0).Rows(0)("ManifestNumber").ToString()
                     ' A missing manifest and a query error both return 0. In those cases
                     ' sManifestNo keeps whatever value the caller passed in.
@@ -255,7 +255,7 @@ Partial Public Class clsTMS_Manifest
 
             sSQL &= "   [ID] = " & lManifestID & vbNewLine
 
-            bComplete = CommonLibrary.clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+            bComplete = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex)
@@ -332,7 +332,7 @@ Partial Public Class clsTMS_Manifest
                     sPrefix = Left(._FromDepotCode, 1).ToUpper
                 End If
 
-                sSQL = GenerateNumber(typConnection, "MANIFEST", sPrefix)
+                sSQL = clsCommonFunctions.GenerateNumber(typConnection, "MANIFEST", sPrefix)
 
             End With
 
@@ -396,14 +396,14 @@ Partial Public Class clsTMS_Manifest
             dsTemp = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dsTemp)
-                Case DBConnector.TrueFalseErrorType.Error_Insert
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                            chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.Not_Empty
+                Case DBConnector.TrueFalseErrorType.False
                     ' Returning False with several rows lets the caller offer a selection. lID and
                     ' sCode are only overwritten on a single match.
                     If dsTemp.Tables(0).Rows.Count > 1 Then
@@ -454,16 +454,16 @@ Partial Public Class clsTMS_Manifest
             dsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsTemp)
-                Case DBConnector.TrueFalseErrorType.Error_Insert
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                             typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     ' A query error also returns False, so callers cannot tell a failed check from
                     ' a manifest with no dangerous goods.
                     Return False
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     'no any dangerous goods found
                     Return False
-                Case DBConnector.TrueFalseErrorType.Not_Empty
+                Case DBConnector.TrueFalseErrorType.False
                     'there are some dangerous goods in this manifest
                     Return True
             End Select
@@ -495,10 +495,10 @@ Partial Public Class clsTMS_Manifest
                 dsTemp = .GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dsTemp)
-                    Case DBConnector.TrueFalseErrorType.Error_Insert
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException)
-                    Case DBConnector.TrueFalseErrorType.Empty
-                    Case DBConnector.TrueFalseErrorType.Not_Empty
+                    Case DBConnector.TrueFalseErrorType.True
+                    Case DBConnector.TrueFalseErrorType.False
                         bIsPCW = CBool(dsTemp.Tables(0).Rows(0)("ReturnValue"))
                 End Select
 
@@ -568,13 +568,13 @@ Partial Public Class clsTMS_Manifest
                 Dim dsTemp As DataSet = .GetDataSet(sSQL)
 
                 Select Case .DatasetIsEmpty(dsTemp)
-                    Case DBConnector.TrueFalseErrorType.Error_Insert
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                 .GetErrorException, MsgBoxStyle.Critical)
 
-                    Case DBConnector.TrueFalseErrorType.Empty
+                    Case DBConnector.TrueFalseErrorType.True
                         'no record lock
-                    Case DBConnector.TrueFalseErrorType.Not_Empty
+                    Case DBConnector.TrueFalseErrorType.False
 
                         With dsTemp.Tables(0)
                             For iIndex As Integer = 0 To .Rows.Count - 1
@@ -637,7 +637,7 @@ Partial Public Class clsTMS_Manifest
                 dsTemp = .GetDataSet(sSQL)
                 Select Case .DatasetIsEmpty(dsTemp)
 
-                    Case DBConnector.TrueFalseErrorType.Not_Empty
+                    Case DBConnector.TrueFalseErrorType.False
                         Dim _Manifest As cls_TMS_Manifest
                         For row = 0 To dsTemp.Tables(0).Rows.Count - 1
                             _Manifest = Populate_TMS_Manifest(dsTemp, typConnection, row)
@@ -648,7 +648,7 @@ Partial Public Class clsTMS_Manifest
                             End If
                         Next
 
-                    Case DBConnector.TrueFalseErrorType.Error_Insert
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException)
                         ' On a query error the empty list is returned, not a partial one.
                         Return lstSubManifest
@@ -694,7 +694,7 @@ Partial Public Class clsTMS_Manifest
                 dsTemp = .GetDataSet(sSQL)
                 Select Case .DatasetIsEmpty(dsTemp)
 
-                    Case DBConnector.TrueFalseErrorType.Not_Empty
+                    Case DBConnector.TrueFalseErrorType.False
                         With dsTemp.Tables(0)
                             For row As Integer = 0 To .Rows.Count - 1
                                 ' IDs come back in ascending order. Val is applied before CLng, so
@@ -703,7 +703,7 @@ Partial Public Class clsTMS_Manifest
                             Next
                         End With
 
-                    Case DBConnector.TrueFalseErrorType.Error_Insert
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException)
                 End Select
             End With

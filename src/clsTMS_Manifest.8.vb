@@ -12,7 +12,7 @@ Partial Public Class clsTMS_Manifest
     ''' Cancels every non-cancelled sub-manifest of a parent, removing its consignments first, all
     ''' within one transaction.
     ''' </summary>
-    Public Shared Function CancelSubManifestByParentManifestID(lParentManifestID As Long, typConnection As Mod_ConnectionFunctions.clsConnectionVars,
+    Public Shared Function CancelSubManifestByParentManifestID(lParentManifestID As Long, typConnection As clsConnectionVars,
                                                                Optional bWithinTxn As Boolean = False) As Boolean
 
         Dim bTxnStarted As Boolean
@@ -78,7 +78,7 @@ CancelSubManifest_Err:
         Return bResults
     End Function
 
-    Public Shared Function RemoveAllConsignmentFromManifest(lManifestID As Long, typConnection As Mod_ConnectionFunctions.clsConnectionVars,
+    Public Shared Function RemoveAllConsignmentFromManifest(lManifestID As Long, typConnection As clsConnectionVars,
                                                             Optional bWithinTxn As Boolean = False, Optional bCheckCanItBeCancelled As Boolean = True) As Boolean
 
         Dim sSQL As String
@@ -174,7 +174,7 @@ RemoveAllConsFromManifest_Err:
     ''' <summary>
     ''' Returns 0 when the manifest is not found or an error occurs.
     ''' </summary>
-    Public Shared Function GetManifestWarehouse(lManifestID As Long, typConnection As Mod_ConnectionFunctions.clsConnectionVars) As Long
+    Public Shared Function GetManifestWarehouse(lManifestID As Long, typConnection As clsConnectionVars) As Long
         GetManifestWarehouse = 0
 
         Try
@@ -198,10 +198,10 @@ RemoveAllConsFromManifest_Err:
 
             enmTF_ErrorEmptyStatus = typConnection.dbcConnector.DatasetIsEmpty(dtsData)
             Select Case enmTF_ErrorEmptyStatus
-                Case TrueFalseErrorType.ErrorOccured 'Error occured during sql execution
+                Case TrueFalseErrorType.Error 'Error occured during sql execution
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.IsEmpty 'Dataset is empty
-                Case TrueFalseErrorType.IsNotEmpty
+                Case TrueFalseErrorType.True 'Dataset is empty
+                Case TrueFalseErrorType.False
                     lWarehouseID = CLng(dtsData.Tables(0).Rows(0)("ID").ToString)
                     GetManifestWarehouse = lWarehouseID
             End Select
@@ -245,7 +245,7 @@ RemoveAllConsFromManifest_Err:
     ''' under sRelationName.
     ''' </summary>
     Public Shared Sub ProcessConNoteItems(ByRef grdXtraGrid As ICSGrid.XtraDBGrid, sGridName As String, sRelationName As String,
-                                         typConnection As Mod_ConnectionFunctions.clsConnectionVars)
+                                         typConnection As clsConnectionVars)
 
         Try
 
@@ -277,7 +277,7 @@ RemoveAllConsFromManifest_Err:
     End Sub
 
     Public Shared Sub ProcessConNoteItems(dtvLines As DataView, sGridName As String, sRelationName As String,
-                                         typConnection As Mod_ConnectionFunctions.clsConnectionVars)
+                                         typConnection As clsConnectionVars)
 
         Try
 
@@ -342,7 +342,7 @@ RemoveAllConsFromManifest_Err:
     End Sub
 
     Private Shared Sub AddConsignmentToItemsTable(dtvLines As DataView, ByRef dtvConsLines As DataView, iRow As Integer, sGridName As String,
-                                                  iStartingRow As Integer, typConnection As Mod_ConnectionFunctions.clsConnectionVars)
+                                                  iStartingRow As Integer, typConnection As clsConnectionVars)
 
         Try
             AddConsignmentToItemsTable(dtvLines.Item(iRow), dtvConsLines, sGridName, iStartingRow, typConnection)
@@ -358,7 +358,7 @@ RemoveAllConsFromManifest_Err:
     ''' Deleted. It then writes totals, manifest numbers, fleets and a combined status onto drvLine.
     ''' </summary>
     Private Shared Sub AddConsignmentToItemsTable(drvLine As DataRowView, ByRef dtvConsLines As DataView, sGridName As String,
-                                                  iStartingRow As Integer, typConnection As Mod_ConnectionFunctions.clsConnectionVars)
+                                                  iStartingRow As Integer, typConnection As clsConnectionVars)
 
         Dim drvNew As DataRow
         Dim lConsignmentID As Long
@@ -496,10 +496,10 @@ RemoveAllConsFromManifest_Err:
 
             enmTF_ErrorEmptyStatus = typConnection.dbcConnector.DatasetIsEmpty(dtsData)
             Select Case enmTF_ErrorEmptyStatus
-                Case TrueFalseErrorType.ErrorOccured 'Error occured during sql execution
+                Case TrueFalseErrorType.Error 'Error occured during sql execution
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.IsEmpty 'Dataset is empty
-                Case TrueFalseErrorType.IsNotEmpty
+                Case TrueFalseErrorType.True 'Dataset is empty
+                Case TrueFalseErrorType.False
                     GetManifestMaxOrderNo = CInt(dtsData.Tables(0).Rows(0)("OrderPosition"))
             End Select
 
@@ -509,7 +509,7 @@ RemoveAllConsFromManifest_Err:
         End Try
     End Function
 
-    Public Shared Function ClearBulkSlipFromConsignment(lConsignmentID As Long, typConnection As Mod_ConnectionFunctions.clsConnectionVars) As Boolean
+    Public Shared Function ClearBulkSlipFromConsignment(lConsignmentID As Long, typConnection As clsConnectionVars) As Boolean
 
         Dim bSuccessful As Boolean
 

@@ -6,7 +6,7 @@ Imports <xmlns:ns="DBStructure.xsd">
 Imports System.Reflection
 
 Partial Public Class clsTMS_Manifest
-    Inherits AdvancedTextBox.iGetDetails
+    Implements AdvancedTextBox.iGetDetails
 
 #Region "UpdateDocumentDeliveryDates"
 

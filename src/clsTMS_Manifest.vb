@@ -484,14 +484,14 @@ Partial Public Class clsTMS_Manifest
             ' The two location-type IDs are resolved at runtime from the TRACKING_LOCATION
             ' parameters, so the SQL depends on that parameter data being present.
             sSQL &= "     TRK.[LocationReferenceTypeID] IN( " & _
-                        clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 7, ReturnTypes.enuID, False)
-            sSQL &= ", " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 3, ReturnTypes.enuID, False) & ")" & vbNewLine
+                        clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 7, ReturnTypes.NumField1, False)
+            sSQL &= ", " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 3, ReturnTypes.NumField1, False) & ")" & vbNewLine
             sSQL &= "     AND " & vbNewLine
             sSQL &= "     TRK.[LocationReferenceID] = " & lManifestFromDepotID & vbNewLine
             sSQL &= "     AND " & vbNewLine
             ' The status IDs are resolved the same way, from the TRACKING_STATUS parameters.
-            sSQL &= "     [TRK].[StatusID] IN (" & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 16, ReturnTypes.enuID, False)
-            sSQL &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 19, ReturnTypes.enuID, False) & ")" & vbNewLine
+            sSQL &= "     [TRK].[StatusID] IN (" & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 16, ReturnTypes.NumField1, False)
+            sSQL &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", 19, ReturnTypes.NumField1, False) & ")" & vbNewLine
             ' The appended text must be a complete boolean condition, because it is joined with
             ' AND before the closing bracket.
             sSQL &= "    AND " & GetSQL_InGreaterThanOutStatement(typConnection)

@@ -395,7 +395,7 @@ Public Class clsTMS_ManifestConsignmentCost
         sSQL &= " INNER JOIN TMS_ConsignmentLine on TMS_ConsignmentLine.ConsignmentID = TMS_Consignment.ID "
         sSQL &= " WHERE TMS_Consignment.TotalCostWeight IS NULL "
         sSQL &= " AND TMS_Consignment.LastUpdated > DATEADD(MONTH, -12, GetDate()) "
-        sSQL &= " AND TMS_Consignment.PhysicalStatusID <> " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", -1, ManageParameters.ReturnTypes.Values, False)
+        sSQL &= " AND TMS_Consignment.PhysicalStatusID <> " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", -1, ManageParameters.ReturnTypes.NumField1, False)
         Dim dtsUpdate As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
         ' Case 0 means at least one recent consignment with lines still has no TotalCostWeight,

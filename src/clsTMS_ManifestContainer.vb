@@ -12,8 +12,8 @@ Public Class clsTMS_ManifestContainer
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Is_True
-                Case DBConnector.TrueFalseErrorType.Is_False
+                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typTMS_ManifestContainer.ID = .Item("ID")
                         typTMS_ManifestContainer.ContainerNo = .Item("ContainerNo").ToString()
@@ -23,7 +23,7 @@ Public Class clsTMS_ManifestContainer
                         typTMS_ManifestContainer.ContainerID = .Item("ContainerID")
 
                     End With
-                Case DBConnector.TrueFalseErrorType.Is_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, _
                                                          typConnection.dbcConnector.GetErrorException(), _
                                                          MsgBoxStyle.Critical)
@@ -186,7 +186,7 @@ Public Class clsTMS_ManifestContainer
             sSQL = GetSQL_TMS_ManifestContainer(" WHERE ManifestID = " & lManifestID, typConnection)
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Is_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, _
                                                          typConnection.dbcConnector.GetErrorException(), _
                                                          MsgBoxStyle.Critical)
@@ -258,16 +258,16 @@ Public Class clsTMS_ManifestContainer
                 Case 0
                     lCurrStatusID = CLng(clsTMSContainerStatusVar.GetValue(eTMSContainerStatus.Proposed, _
                                                                            typConnection, _
-                                                                           ManageParameters.ReturnTypes.ParamID))
+                                                                           ManageParameters.ReturnTypes.ID))
 
                 Case 1
                     lCurrStatusID = CLng(clsTMSContainerStatusVar.GetValue(eTMSContainerStatus.InTransit, _
                                                                            typConnection, _
-                                                                           ManageParameters.ReturnTypes.ParamID))
+                                                                           ManageParameters.ReturnTypes.ID))
                 Case 2, 3
                     lCurrStatusID = CLng(clsTMSContainerStatusVar.GetValue(eTMSContainerStatus.Arrived, _
                                                                            typConnection, _
-                                                                           ManageParameters.ReturnTypes.ParamID))
+                                                                           ManageParameters.ReturnTypes.ID))
                 Case Else
             End Select
 
@@ -292,9 +292,9 @@ Public Class clsTMS_ManifestContainer
 
 
                                 Dim NonDelivStatusID As Long = typConnection.prmParameters.GetParamID("CONSIGN_OPER_STATUS", _
-                                                                                              ManageParameters.SearchParam_Types.NumValue, _
+                                                                                              ManageParameters.SearchParam_Types.NumField1, _
                                                                                               clsTMS_ConsignmentOperationalStatus.eConsignmentOperationalStatus.NonDeliv, _
-                                                                                              ManageParameters.SearchParam_SortByTypes.NumValue)
+                                                                                              ManageParameters.SearchParam_SortByTypes.ID)
 
 
                                 Dim typContainer As cls_TMS_Container = clsTMS_Container.GetTMS_Container(.ContainerID, typConnection)
@@ -323,7 +323,7 @@ Public Class clsTMS_ManifestContainer
                                 (typManifest._PrevStatusID <> typManifest.StatusID) Then
                                 sSQL &= " UPDATE TMS_ContainerTracking SET StatusID = " & clsTMSContainerStatusVar.GetValue(eTMSContainerStatus.Departed, _
                                                                                                                      typConnection, _
-                                                                                                                     ManageParameters.ReturnTypes.ParamID)
+                                                                                                                     ManageParameters.ReturnTypes.ID)
                                 sSQL &= " WHERE ContainerID = " & .ContainerID
                                 sSQL &= " AND ManifestID <> " & typManifest.ID & vbCrLf
                             End If
@@ -344,7 +344,7 @@ Public Class clsTMS_ManifestContainer
                     If typManifest._PrevStatusNumeric = 1 Then
                         Dim lArriveStatusID As Long = CLng(clsTMSContainerStatusVar.GetValue(eTMSContainerStatus.Arrived, _
                                                                                              typConnection, _
-                                                                                             ManageParameters.ReturnTypes.ParamID))
+                                                                                             ManageParameters.ReturnTypes.ID))
 
                         sSQL &= clsTMS_ContainerTracking.GetSQL_SetLastContainerStatus(lPrevContainerIDs(ixC), lArriveStatusID, typConnection)
                     End If
@@ -376,9 +376,9 @@ Public Class clsTMS_ManifestContainer
             Dim typContainer As cls_TMS_Container = clsTMS_Container.GetTMS_Container(lContainerID, typConnection)
             Dim typConsignment As cls_TMS_Consignment = clsConsignment.GetConsignment(typContainer.ConsignmentID, typConnection, True)
             Dim NonDelivStatusID As Long = typConnection.prmParameters.GetParamID("CONSIGN_OPER_STATUS", _
-                                                                                ManageParameters.SearchParam_Types.NumValue, _
+                                                                                ManageParameters.SearchParam_Types.NumField1, _
                                                                                 clsTMS_ConsignmentOperationalStatus.eConsignmentOperationalStatus.NonDeliv, _
-                                                                                ManageParameters.SearchParam_SortByTypes.NumValue)
+                                                                                ManageParameters.SearchParam_SortByTypes.ID)
 
 
             typTracking.ContainerID = lContainerID
@@ -526,10 +526,10 @@ Public Class clsTMS_ManifestContainer
         Try
             Dim InTransitStatusID = clsTMSContainerStatusVar.GetValue(eTMSContainerStatus.InTransit, _
                                                                                                              typConnection, _
-                                                                                                             ManageParameters.ReturnTypes.ParamID)
+                                                                                                             ManageParameters.ReturnTypes.ID)
             Dim ArrivedStatusID = clsTMSContainerStatusVar.GetValue(eTMSContainerStatus.Arrived, _
                                                                                                              typConnection, _
-                                                                                                             ManageParameters.ReturnTypes.ParamID)
+                                                                                                             ManageParameters.ReturnTypes.ID)
 
             sSQL = "IF Not Exists ("
             sSQL &= " SELECT "

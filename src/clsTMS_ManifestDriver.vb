@@ -17,9 +17,9 @@ Public Class clsTMS_ManifestDriver
             ' Fields are filled only for CResultFalse. Any other result returns the blank record
             ' with ID 0.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.CResultError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.CResultFalse
+                Case DBConnector.TrueFalseErrorType.False
                     ' An lRow past the row count throws here and is reported by the catch. Callers
                     ' loop only up to Rows.Count - 1.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -268,7 +268,7 @@ Public Class clsTMS_ManifestDriver
             Dim dtsDatasource As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDatasource)
-                Case DBConnector.TrueFalseErrorType.CResultError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else
                     gcmlFunction.SetDefault(dtsDatasource, "")
@@ -295,7 +295,7 @@ Public Class clsTMS_ManifestDriver
             dtsManifestDrivers = GetManifestDriver(lManifestID, typConnection)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsManifestDrivers)
-                Case DBConnector.TrueFalseErrorType.CResultError
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else
                     gcmlFunction.SetDefault(dtsManifestDrivers, "")

@@ -22,7 +22,7 @@ Public Class clsTMS_ManifestFleet
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.IsFalse
+                Case TrueFalseErrorType.False
                     ' lRow selects which row of the first table is read; GetManifestFleets passes
                     ' each row index in turn.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -42,7 +42,7 @@ Public Class clsTMS_ManifestFleet
 
                     End With
 
-                Case TrueFalseErrorType.IsError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -455,7 +455,7 @@ Public Class clsTMS_ManifestFleet
             dtsItems = typConnection.dbcConnector.GetDataSet(strSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsItems)
-                Case TrueFalseErrorType.IsError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else
                     gcmlFunction.SetDefault(dtsItems, "")
@@ -481,7 +481,7 @@ Public Class clsTMS_ManifestFleet
             dtsItems = GetManifestFleet(lManifestID, typConnection)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsItems)
-                Case TrueFalseErrorType.IsError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case Else
                     gcmlFunction.SetDefault(dtsItems, "")

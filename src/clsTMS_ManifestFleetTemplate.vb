@@ -183,7 +183,7 @@ Public Class clsTMS_ManifestFleetTemplate
             dstTMS_ManifestFleet = typConnection.dbcConnector.GetDataSet(strSQL)
             iDBResult = typConnection.dbcConnector.DatasetIsEmpty(dstTMS_ManifestFleet)
             ' On an Err result the data set is still returned, but without the SetDefault call.
-            If iDBResult = DBConnector.TrueFalseErrorType.Err Then
+            If iDBResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dstTMS_ManifestFleet, "")

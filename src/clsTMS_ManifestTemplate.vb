@@ -38,13 +38,13 @@ Public Class clsTMS_ManifestTemplate
             dstManifestTemplates = typConnection.dbcConnector.GetDataSet(sSQL)
             iStatus = typConnection.dbcConnector.DatasetIsEmpty(dstManifestTemplates)
             Select Case iStatus
-                Case TrueFalseErrorType.Error_Has_Occured
+                Case TrueFalseErrorType.Error
                     'Error has occured
                     Call typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name,
                                                                typConnection.dbcConnector.GetErrorException,
                                                                MsgBoxStyle.Critical)
                     Exit Function
-                Case TrueFalseErrorType.No_Data
+                Case TrueFalseErrorType.True
                     'No rows
                 Case Else
                     'OK
@@ -193,7 +193,7 @@ Public Class clsTMS_ManifestTemplate
                 End If
                 ' The new manifest always starts in the status found under the code
                 ' MANIFEST_STATUS. A value below 1 means that lookup failed.
-                .StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.eCode, False)
+                .StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", 0, ManageParameters.ReturnTypes.NumField1, False)
                 .LastUpdated = Now()
 
                 If .StatusID < 1 Then
@@ -295,13 +295,13 @@ Public Class clsTMS_ManifestTemplate
 
 			iStatus = typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
 			Select Case iStatus
-				Case TrueFalseErrorType.Error_Has_Occured
+				Case TrueFalseErrorType.Error
 					'Error has occured
 					Call typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name,
 															   typConnection.dbcConnector.GetErrorException,
 															   MsgBoxStyle.Critical)
 					Return (typManifestTemplate)
-				Case TrueFalseErrorType.No_Data
+				Case TrueFalseErrorType.True
 					'No rows
 					Return (typManifestTemplate)
 			End Select
@@ -767,13 +767,13 @@ Public Class clsTMS_ManifestTemplate
 			dstItems = typConnection.dbcConnector.GetDataSet(sSQL)
 			iStatus = typConnection.dbcConnector.DatasetIsEmpty(dstItems)
 			Select Case iStatus
-				Case TrueFalseErrorType.Error_Has_Occured
+				Case TrueFalseErrorType.Error
 					'Error has occured
 					Call typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name,
 															   typConnection.dbcConnector.GetErrorException,
 															   MsgBoxStyle.Critical)
 					Return (False)
-				Case TrueFalseErrorType.No_Data
+				Case TrueFalseErrorType.True
 					'No rows
 					Return (False)
 				Case Else
@@ -811,13 +811,13 @@ Public Class clsTMS_ManifestTemplate
 			dstItems = typConnection.dbcConnector.GetDataSet(sSQL)
 			iStatus = typConnection.dbcConnector.DatasetIsEmpty(dstItems)
 			Select Case iStatus
-				Case TrueFalseErrorType.Error_Has_Occured
+				Case TrueFalseErrorType.Error
 					'Error has occured
 					Call typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name,
 															   typConnection.dbcConnector.GetErrorException,
 															   MsgBoxStyle.Critical)
 					Return (True)
-				Case TrueFalseErrorType.No_Data
+				Case TrueFalseErrorType.True
 					'No rows
 					Return (False)
 				Case Else
@@ -986,13 +986,13 @@ Public Class clsTMS_ManifestTemplate
             iStatus = typConnection.dbcConnector.DatasetIsEmpty(dstItems)
 
             Select Case iStatus
-                Case TrueFalseErrorType.Error_Has_Occured
+                Case TrueFalseErrorType.Error
                     'Error has occured
                     Call typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name,
                                            typConnection.dbcConnector.GetErrorException,
                                            MsgBoxStyle.Critical)
                     Return (typManifest)
-                Case TrueFalseErrorType.No_Data
+                Case TrueFalseErrorType.True
                     'No rows
                     Return (typManifest)
             End Select
@@ -1045,12 +1045,12 @@ Public Class clsTMS_ManifestTemplate
 			sSQL += ", [TMS_ManifestTemplate].Description "
 			sSQL += " FROM [TMS_ManifestTemplate] "
 
-			If eSearch = eSearchField.SF_ID Then
+			If eSearch = eSearchField.ID Then
 				sSQL += " WHERE [TMS_ManifestTemplate].[ID] = " & lID
 			Else
 				sSQL += " WHERE "
 				Select Case eSearch
-					Case eSearchField.SF_Code
+					Case eSearchField.Code
 						sSQL += " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 				End Select
 				' A value of "1" keeps only templates whose from and to depots are the same, and
@@ -1070,13 +1070,13 @@ Public Class clsTMS_ManifestTemplate
 			iStatus = chlHandler.DatabaseObject.DatasetIsEmpty(dstData)
 
 			Select Case iStatus
-				Case TrueFalseErrorType.Error_Has_Occured
+				Case TrueFalseErrorType.Error
 					'Error has occured
 					Call chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name,
 													   chlHandler.DatabaseObject.GetErrorException,
 													   MsgBoxStyle.Critical)
 					Return (False)
-				Case TrueFalseErrorType.No_Data
+				Case TrueFalseErrorType.True
 					'No rows
 					Return (False)
 				Case Else
@@ -1119,10 +1119,10 @@ Public Class clsTMS_ManifestTemplate
 			iStatus = typConnection.dbcConnector.DatasetIsEmpty(dstData)
 
 			Select Case iStatus
-				Case TrueFalseErrorType.Error_Has_Occured
+				Case TrueFalseErrorType.Error
 					'Error has occured
 					GoTo DefaultFailureExit
-				Case TrueFalseErrorType.No_Data
+				Case TrueFalseErrorType.True
 					'No rows
 					GoTo DefaultFailureExit
 				Case Else
@@ -1164,9 +1164,9 @@ DefaultFailureExit:
 			iStatus = typConnection.dbcConnector.DatasetIsEmpty(dstData)
 
 			Select Case iStatus
-				Case TrueFalseErrorType.Error_Has_Occured
+				Case TrueFalseErrorType.Error
 					'Error has occured
-				Case TrueFalseErrorType.No_Data
+				Case TrueFalseErrorType.True
 					'No rows
 				Case Else
 					'OK

@@ -14,8 +14,8 @@ Public Class clsTMS_SubcontractorZone
             Dim enErrorType As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             ' DatasetIsEmpty has three outcomes. Only False_ (rows exist) fills the object. True_
             ' returns the new object with its default values, and Error_ is reported.
-            If enErrorType <> TrueFalseErrorType.Error_ Then
-                If enErrorType = TrueFalseErrorType.False_ Then
+            If enErrorType <> TrueFalseErrorType.Error Then
+                If enErrorType = TrueFalseErrorType.False Then
                     ' Only row lRow is read, which is the first row by default. Any further rows
                     ' are ignored.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -57,8 +57,8 @@ Public Class clsTMS_SubcontractorZone
         Try
             Dim typTMS_SubcontractorZones As List(Of cls_TMS_SubcontractorZone)
             Dim enErrorType As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
-            If enErrorType <> TrueFalseErrorType.Error_ Then
-                If enErrorType = TrueFalseErrorType.False_ Then
+            If enErrorType <> TrueFalseErrorType.Error Then
+                If enErrorType = TrueFalseErrorType.False Then
                     typTMS_SubcontractorZones = New List(Of cls_TMS_SubcontractorZone)
                     Dim drwDataRow As DataRow
                     For Each drwDataRow In dstDataset.Tables(0).Rows
@@ -95,11 +95,11 @@ Public Class clsTMS_SubcontractorZone
             Dim Result As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim enErrorType As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(Result)
             Select Case enErrorType
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     bResult = True
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
                     'NO records returned so the record is not existing
             End Select
         Catch ex As Exception
@@ -348,12 +348,12 @@ Public Class clsTMS_SubcontractorZone
             Dim dstTMS_SubcontractorZone As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim enErrorType As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dstTMS_SubcontractorZone)
             Select Case enErrorType
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Return typTMS_SubcontractorZone
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     typTMS_SubcontractorZone = Populate_TMS_SubcontractorZone(dstTMS_SubcontractorZone, typConnection)
-                Case TrueFalseErrorType.True_
+                Case TrueFalseErrorType.True
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -369,7 +369,7 @@ Public Class clsTMS_SubcontractorZone
         Try
             Dim sSQL As String = ""
             Dim dstTMS_SubcontractorZone As New DataSet
-            If eSearch <> eSearchField.IDSearch Then
+            If eSearch <> eSearchField.ID Then
                 ' TOP 2 is enough to tell a single match from an ambiguous one. Two rows make the
                 ' lookup return False.
                 sSQL &= " SELECT TOP 2 * FROM ("
@@ -381,28 +381,28 @@ Public Class clsTMS_SubcontractorZone
             sSQL &= "  ,[TransitDays] "
             sSQL &= " FROM "
             sSQL &= "   [TMS_SubcontractorZone] "
-            If eSearch = eSearchField.IDSearch Then
+            If eSearch = eSearchField.ID Then
                 sSQL = sSQL & " WHERE [TMS_SubcontractorZone].[ID] = " & lID
             Else
                 sSQL = sSQL & " WHERE TMS_SubcontractorZone.Active = " & 1
                 sSQL &= " ) As [SubcontractorZone] "
                 sSQL &= " WHERE "
                 Select Case eSearch
-                    Case eSearchField.CodeSearch
+                    Case eSearchField.Code
                         sSQL = sSQL & " [Code] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.DescriptionSearch
+                    Case eSearchField.Description
                         sSQL = sSQL & " [Description] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
             End If
             dstTMS_SubcontractorZone = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Dim eOutcome As TrueFalseErrorType = chlHandler.DatabaseObject.DatasetIsEmpty(dstTMS_SubcontractorZone)
-            If eOutcome = TrueFalseErrorType.Error_ Then
+            If eOutcome = TrueFalseErrorType.Error Then
                 chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
                 Return False
-            ElseIf eOutcome = TrueFalseErrorType.True_ Then
+            ElseIf eOutcome = TrueFalseErrorType.True Then
                 'Record not found
                 Return False
-            ElseIf eOutcome = TrueFalseErrorType.False_ Then
+            ElseIf eOutcome = TrueFalseErrorType.False Then
                 'Record(s) found
                 If dstTMS_SubcontractorZone.Tables(0).Rows.Count > 1 Then
                     'There is more than one record that match these information
@@ -577,11 +577,11 @@ Public Class clsTMS_SubcontractorZone
             Dim dstResult As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim enErrorType As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dstResult)
             Select Case enErrorType
-                Case TrueFalseErrorType.Error_
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True_ ' no records
+                Case TrueFalseErrorType.True ' no records
                     Return ""
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     ' Only the first clashing row is reported, even if several postcodes clash.
                     ' The message has the form "Duplicate found <Suburb> <Postcode> in Zone <Code>
                     ' <Description>".

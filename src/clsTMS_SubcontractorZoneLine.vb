@@ -16,7 +16,7 @@ Public Class clsTMS_SubcontractorZoneLine
         Try
             ' A True result means no rows and is not reported; the object keeps its defaults.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorEncountered
+                Case TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True
                 Case TrueFalseErrorType.False

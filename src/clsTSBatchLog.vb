@@ -21,7 +21,7 @@ Public Class clsTSBatchLog
 		Try
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.NotEmpty
+				Case DBConnector.TrueFalseErrorType.False
 					With dtsDataset.Tables(0).Rows(lRow)
 
 						typFML_TSBatchLog.ID = .Item("ID")
@@ -38,7 +38,7 @@ Public Class clsTSBatchLog
 
 					End With
 
-				Case TrueFalseErrorType.ErrorOccurred
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 			End Select
 

@@ -17,7 +17,7 @@ Public Class clsTSTimeCardUpdate
 		Try
 
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case TrueFalseErrorType.NotEmpty
+				Case DBConnector.TrueFalseErrorType.False
 					With dtsDataset.Tables(0).Rows(lRow)
 
 						typFML_TSTimeCardUpdate.ID = .Item("ID")
@@ -30,7 +30,7 @@ Public Class clsTSTimeCardUpdate
 
 					End With
 
-				Case TrueFalseErrorType.ErrorOccurred
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 			End Select
 

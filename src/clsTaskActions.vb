@@ -21,10 +21,10 @@ Public Class clsTaskActions
         Try
             'make sure the dataset is not empty
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.TRUE_
+                Case TrueFalseErrorType.True
                 ' Do nothing, just return an empty typTaskActions object
 
-                Case TrueFalseErrorType.FALSE_
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(lRow)
                         typTaskActions.ID = .Item("ID")
                         typTaskActions.ActionType = .Item("ActionType")
@@ -43,7 +43,7 @@ Public Class clsTaskActions
                         typTaskActions.Notes = .Item("Notes").ToString
                     End With
 
-                Case TrueFalseErrorType.ERROR_
+                Case TrueFalseErrorType.Error
                     'the function encountered an error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select

@@ -12,7 +12,7 @@ Public Class clsTaskHeader
         Populate_TaskHeader = New cls_TaskHeader
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case Is = DBConnector.TrueFalseErrorType.NotEmptyDataset
+                Case Is = DBConnector.TrueFalseErrorType.False
                     Dim drwRow As DataRow = dtsDataset.Tables(0).Rows(lRow)
                     With Populate_TaskHeader
                         ' A DBNull in any column assigned directly here throws, and fields set
@@ -37,7 +37,7 @@ Public Class clsTaskHeader
                         .Report = drwRow.Item("Report").ToString
                         .StatusID = drwRow.Item("StatusID")
                     End With
-                Case Is = DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case Is = DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

@@ -49,9 +49,9 @@ Public Class clsTaskPrevFollMonthVar
                 ' "", because the With throws and the exception is caught below.
                 If .Count = 1 Then
                     Select Case eReturnField
-                        Case ManageParameters.ReturnTypes.strDescription
+                        Case ManageParameters.ReturnTypes.Description
                             GetData = .Item(0)("Description").ToString
-                        Case ManageParameters.ReturnTypes.lID
+                        Case ManageParameters.ReturnTypes.ID
                             GetData = .Item(0)("ID").ToString
                         Case ManageParameters.ReturnTypes.NumField1
                             GetData = .Item(0)("NumField1").ToString

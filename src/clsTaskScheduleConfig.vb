@@ -11,9 +11,9 @@ Public Class clsTaskScheduleConfig
 
             enIsEmpty = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-            If enIsEmpty <> DBConnector.TrueFalseErrorType.Error_OR_NULL Then
+            If enIsEmpty <> DBConnector.TrueFalseErrorType.Error Then
 
-                If enIsEmpty = DBConnector.TrueFalseErrorType.False_ Then
+                If enIsEmpty = DBConnector.TrueFalseErrorType.False Then
 
                     With dtsDataset.Tables(0).Rows(lRow)
                         typTaskScheduleConfig.ID = .Item("ID")
@@ -354,7 +354,7 @@ Public Class clsTaskScheduleConfig
 
             ' An empty result still gives a DataView over the empty table. Only an error returns a
             ' DataView with no table.
-            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error_OR_NULL Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error Then
 
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else

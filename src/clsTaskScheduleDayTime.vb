@@ -53,7 +53,7 @@ Public Class clsTaskScheduleDayTime
                         ' 0 when no Param row matches.
                         typThis.ValidWeekendAction = CType(Val(.Item("WeekendActionEnum").ToString), eTaskWeekendType)
                         ' SchedDayAction is a property that takes the connection as an argument.
-                        typThis.SchedDayAction(typConnection) = CType(Val(.Item("DayActionEnum").ToString), eShortMonthDayAction)
+                        typThis.ValidDayAction(typConnection) = CType(Val(.Item("DayActionEnum").ToString), eShortMonthDayAction)
 
 
                     End With
@@ -684,7 +684,7 @@ Public Class clsTaskScheduleDayTime
             End If
 
             'Make sure it's a real day in the month
-            Select Case typDOM.SchedDayAction(typConnection)
+            Select Case typDOM.ValidDayAction(typConnection)
                 Case eShortMonthDayAction.Skip
                     ' Moves forward whole months until one has at least SchedDay days. SchedDay 31
                     ' from April goes to May, and SchedDay 30 from February goes to March. The

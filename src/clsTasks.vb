@@ -216,7 +216,7 @@ Public Class cls_TaskScheduleConfig : Implements ICloneable
         Try
             ' Looks up the parameter ID for sConfigKeyName in the TASKSCHEDULECONFIG set. Val
             ' turns an empty or non-numeric result into 0.
-            TaskConfigID = Val(clsParamVar.GetValue(typConnection, "TASKSCHEDULECONFIG", ManageParameters.ReturnTypes.ParamID, sConfigKeyName, ManageParameters.ReturnTypes.AssociatedValue, False, False).ToString)
+            TaskConfigID = Val(clsParamVar.GetValue(typConnection, "TASKSCHEDULECONFIG", ManageParameters.ReturnTypes.Code, sConfigKeyName, ManageParameters.ReturnTypes.Value, False, False).ToString)
             _ConfigKey = sConfigKeyName
             _Active = YesNoType.Yes
         Catch Excep As System.Exception

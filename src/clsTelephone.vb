@@ -269,7 +269,7 @@ Public Class clsTelephone
                 ' and a blank cls_Telephone is returned, never Nothing. lRow must be a valid row
                 ' index; otherwise the error is caught and the blank object is returned.
                 Select Case .DatasetIsEmpty(dstDataset)
-                    Case TrueFalseErrorType.Error_Encountered 'error encountered
+                    Case TrueFalseErrorType.Error 'error encountered
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                         'no more processing
                     Case TrueFalseErrorType.False 'there are records
@@ -600,7 +600,7 @@ Public Class clsTelephone
             gcmlFunction.SetGridCol(colTelephoneTypeCode, "TelephoneTypeCode", "Type", 70, HorizontalAlignment.Left, "", 1)
 
             'fix the Delphi code whichsets glgBRows  //??
-            colTelephoneTypeCode.TextBox.BackColor = GetBrowseFieldColour(typConnection)
+            colTelephoneTypeCode.TextBox.BackColor = clsSystemColour.GetBrowseFieldColour(typConnection)
 
             gcmlFunction.SetGridCol(colDescription, "Description", "Description", 90, HorizontalAlignment.Left, "", 1)
             gcmlFunction.SetGridCol(colTelephoneNo, "TelephoneNo", "Telephone", 100, HorizontalAlignment.Left, "", 1)
@@ -696,7 +696,7 @@ Public Class clsTelephone
                 sql = GetSQL_Telephone(typConnection, condition)
                 result = .GetDataSet(sql)
                 Select Case .DatasetIsEmpty(result)
-                    Case TrueFalseErrorType.Error_Encountered 'error encountered
+                    Case TrueFalseErrorType.Error 'error encountered
                         ' On a query error, the empty schema replaces the result so the grid still
                         ' has a "Table" to bind. An empty but successful result is kept as
                         ' returned.
@@ -751,7 +751,7 @@ Public Class clsTelephone
 
                 ' Check the dataset, if error exist report error
                 Select Case .DatasetIsEmpty(dsTelephone)
-                    Case TrueFalseErrorType.Error_Encountered 'error encountered
+                    Case TrueFalseErrorType.Error 'error encountered
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                     ' Case Else covers both a non-empty and an empty result. An empty one loops
@@ -794,7 +794,7 @@ Public Class clsTelephone
 
         result = ""
         Try
-            lFaxTypeID = Val(clsTelephoneVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.chlFlagField2))
+            lFaxTypeID = Val(clsTelephoneVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.FlagField2))
             For i = 0 To typPhoneFax.Length - 1
                 With typPhoneFax(i)
                     ' The fax type ID comes from the type's FlagField2, and Val turns a
@@ -869,7 +869,7 @@ Public Class clsTelephone
             With typConnection.dbcConnector
                 rdsData = .GetDataSet(strSQL)
                 Select Case .DatasetIsEmpty(rdsData)
-                    Case TrueFalseErrorType.Error_Encountered
+                    Case TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                         'no more processing
                     Case TrueFalseErrorType.False
@@ -1006,7 +1006,7 @@ Public Class clsTelephone
             If strValue.Trim <> "" Then
                 ' Only a single exact match is accepted. The cell is then rewritten with the code
                 ' as stored in the parameter table.
-                If _typConnection.prmParameters.SearchParamID("TELEPHONE_TYPE", ManageParameters.SearchParam_Types.chlCode, strValue, lID, Nothing) = ManageParameters.RecordsFound.One Then
+                If _typConnection.prmParameters.SearchParamID("TELEPHONE_TYPE", ManageParameters.SearchParam_Types.Code, strValue, lID, Nothing) = ManageParameters.RecordsFound.One Then
                     Dim objTitleParam As ManageParameters.cls_Param
                     objTitleParam = _typConnection.prmParameters.GetParamClass("TELEPHONE_TYPE", lID)
                     _grdGrid.Item(_grdGrid.CurrentRowIndex, _iTelephoneTypeIDColumnIndex) = lID
@@ -1129,7 +1129,7 @@ Public Class clsTelephone
 
             ' Looks up the mailing type by ID. The result is compared with ExportMailingTypeID on
             ' each creditor comms row below.
-            lMailTypeID = typConnection.prmParameters.GetParamID("EXPORT_MAILING_TYPE", ManageParameters.SearchParam_Types.chlID, iExportMailTypeID, ManageParameters.SearchParam_SortByTypes.chlID)
+            lMailTypeID = typConnection.prmParameters.GetParamID("EXPORT_MAILING_TYPE", ManageParameters.SearchParam_Types.NumField1, iExportMailTypeID, ManageParameters.SearchParam_SortByTypes.ID)
             lstTelephones = New List(Of cls_Telephone)
 
             sqlTypes = New List(Of Integer)
@@ -1155,7 +1155,7 @@ Public Class clsTelephone
                 ' otherwise no selection.
                 Select Case iReferenceType
 
-                    Case ReferenceType.chlAccount_Creditors
+                    Case ReferenceType.CREDITOR
                         dsCreditorCommsDetails = clsCreditorCommsDetails.GetCreditorCommsDetails_Dataset(lTypID, typConnection)
 
                         For Each dcrCreditorCommsDetails In dsCreditorCommsDetails.Tables(0).Rows
@@ -1233,7 +1233,7 @@ Public Class clsTelephone
                 Exit Function
             End If
 
-            lMailMethod = typConnection.prmParameters.GetParamID("EXPORT_MAILING_TYPE", ManageParameters.SearchParam_Types.chlID, iExportMailTypeID, ManageParameters.SearchParam_SortByTypes.chlID)
+            lMailMethod = typConnection.prmParameters.GetParamID("EXPORT_MAILING_TYPE", ManageParameters.SearchParam_Types.NumField1, iExportMailTypeID, ManageParameters.SearchParam_SortByTypes.ID)
             lstTelephones = New List(Of cls_Telephone)
 
             sqlTypes = New List(Of Integer)
@@ -1254,7 +1254,7 @@ Public Class clsTelephone
             ' mailing type first, then the default for the reference type.
             Select Case iReferenceType
 
-                Case ReferenceType.chlAccount_Creditors
+                Case ReferenceType.CREDITOR
                     dsCreditorCommsDetails = clsCreditorCommsDetails.GetCreditorCommsDetails_Dataset(lTypeID, typConnection)
 
                     For Each dcrCreditorCommsDetails In dsCreditorCommsDetails.Tables(0).Rows

@@ -90,7 +90,7 @@ Public Class clsTermsAndConditions
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsPrintSetting)
 
-                Case DBConnector.TrueFalseErrorType.NoError
+                Case DBConnector.TrueFalseErrorType.False
 
                     sFullDesc = dsPrintSetting.Tables(0).Rows(0).Item("TextField5").ToString
                     sXmlFullDesc = System.Web.HttpUtility.HtmlEncode(dsPrintSetting.Tables(0).Rows(0).Item("Description").ToString)

@@ -44,20 +44,20 @@ Public Class clsThaiTax_Detail
             ' returns 0, every lookup runs again on the next call.
             If _lDocRefTypeID_Invoice = 0 Then
                 _lDocRefTypeID_Invoice = _
-                typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.DirectMatchOnly, _
+                typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, _
                                                        eDocumentRefType.Invoice, SearchParam_SortByTypes.NumField1)
-                _lDocRefTypeID_CreditNote = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.DirectMatchOnly, _
+                _lDocRefTypeID_CreditNote = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, _
                                                        eDocumentRefType.CreditNote, SearchParam_SortByTypes.NumField1)
-                _lDocRefTypeID_PromptPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.DirectMatchOnly, _
+                _lDocRefTypeID_PromptPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, _
                                                        eDocumentRefType.PromptPayment, SearchParam_SortByTypes.NumField1)
                 _lRecordTypeCreditNote = _
-                typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.DirectMatchOnly, _
+                typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, _
                                                        eRecordTypes_CreditNote.CreditNote, SearchParam_SortByTypes.NumField1)
                 _lRecordTypeServiceInvoice = _
-                typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.DirectMatchOnly, _
+                typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, _
                                                        eRecordTypes_CreditNote.Service_Invoice, SearchParam_SortByTypes.NumField1)
                 _lRecordTypeServiceCreditNote = _
-                typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.DirectMatchOnly, _
+                typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, _
                                                        eRecordTypes_CreditNote.Service_CreditNote, SearchParam_SortByTypes.NumField1)
             End If
 
@@ -90,7 +90,7 @@ Public Class clsThaiTax_Detail
             ' never receive Nothing from here.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.Boolean_False
+                Case TrueFalseErrorType.False
 
                     ' Only the row at lRow is read, row 0 by default. Other rows are ignored.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -433,7 +433,7 @@ Public Class clsThaiTax_Detail
             sSQLCancel = " UPDATE [ThaiTax_Detail] "
             ' Cancelling keeps the row and sets Claimable to False, so the row stays on record.
             sSQLCancel += "     SET Status = " & eThaiTaxStatus.Cancelled
-            sSQLCancel += "     , Claimable = " & YesNoType.Boolean_False
+            sSQLCancel += "     , Claimable = " & YesNoType.No
             sSQLCancel += " WHERE [ID] = " & typThaiTax_Detail.ID
         Catch ex As Exception
             sSQLCancel = "EXEC LogCriticalError '" & _
@@ -459,7 +459,7 @@ Public Class clsThaiTax_Detail
         Try
             sSQLCancel = " UPDATE [ThaiTax_Detail] "
             sSQLCancel += "     SET Status = " & eThaiTaxStatus.Cancelled
-            sSQLCancel += "     , Claimable = " & YesNoType.Boolean_False
+            sSQLCancel += "     , Claimable = " & YesNoType.No
             sSQLCancel += " WHERE [DocTypeID] = " & lDocRefTypeID
             sSQLCancel += " AND   [DocID] = " & lDocID
         Catch ex As Exception
@@ -817,7 +817,7 @@ Public Class clsThaiTax_Detail
 
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                    Case TrueFalseErrorType.Boolean_False
+                    Case TrueFalseErrorType.False
 
                         For i As Integer = 0 To dtsDataset.Tables(0).Rows.Count - 1
                             With dtsDataset.Tables(0).Rows(i)
@@ -895,10 +895,10 @@ Public Class clsThaiTax_Detail
                             .TaxIDCode = typDebtor.ABN
                             .CompBranch = typDebtor.CompBranch
                             .TxnDate = Now
-                            .Claimable = YesNoType.Boolean_True
+                            .Claimable = YesNoType.Yes
                             .Overseas = typDebtor.OverseasDebtor
                             .PNDType = ePNDType.None
-                            .Individual = YesNoType.Boolean_False
+                            .Individual = YesNoType.No
 
                             ' A header with a ReplacementDetailID belongs to a replacement pair.
                             ' Reversing it marks the rows Replaced, and posting it marks them
@@ -978,7 +978,7 @@ Exit_Sub:
             End If
             ' VB reads this as _OrigUpdated = (OrigUpdated = Boolean_True), so the flag is True
             ' only when the replacement detail says the original has already been updated.
-            typThaiTax_Detail._OrigUpdated = typReplacementDetail.OrigUpdated = YesNoType.Boolean_True
+            typThaiTax_Detail._OrigUpdated = typReplacementDetail.OrigUpdated = YesNoType.Yes
             typReplacementDetail = Nothing
 
         Catch ex As Exception
@@ -1010,7 +1010,7 @@ Exit_Sub:
             Dim typCreditor As cls_Creditor
             Dim typTaxParam As cls_Param
             Dim iPos As Integer
-            Dim bIndividual As YesNoType = YesNoType.Boolean_False
+            Dim bIndividual As YesNoType = YesNoType.No
 
             ReDim typThaiTax_Details(-1)
 
@@ -1061,7 +1061,7 @@ Exit_Sub:
                     .TaxIDCode = typCreditor.ABN
                     .CompBranch = typCreditor.CompBranch
                     .TxnDate = Now
-                    .Claimable = YesNoType.Boolean_True
+                    .Claimable = YesNoType.Yes
                     .Overseas = CType(typCreditor.IsOverseasCreditor, YesNoType)
                     .Individual = bIndividual
                     .PNDType = ePNDType.None
@@ -1078,7 +1078,7 @@ Exit_Sub:
                 ' Add another Tax Detail for the GST Free Lines Amount
                 If typInvHeader.BasGSTFreeAmount > 0 Then
 
-                    typTaxParam = typConnection.prmParameters.GetParamClass("TAX", SearchParam_SortByTypes.RelationField4, 0)
+                    typTaxParam = typConnection.prmParameters.GetParamClass("TAX", SearchParam_SortByTypes.NumField4, 0)
 
                     ' Add Tax Amount for this line
                     iPos = typThaiTax_Details.Length
@@ -1103,7 +1103,7 @@ Exit_Sub:
                         .TaxIDCode = typCreditor.ABN
                         .CompBranch = typCreditor.CompBranch
                         .TxnDate = Now
-                        .Claimable = YesNoType.Boolean_True
+                        .Claimable = YesNoType.Yes
                         .Overseas = CType(typCreditor.IsOverseasCreditor, YesNoType)
                         .Individual = bIndividual
                         .PNDType = ePNDType.None
@@ -1186,9 +1186,9 @@ Exit_Sub:
                     .TaxIDCode = typDebtor.ABN
                     .CompBranch = typDebtor.CompBranch
                     .TxnDate = Now
-                    .Claimable = YesNoType.Boolean_True
+                    .Claimable = YesNoType.Yes
                     .Overseas = typDebtor.OverseasDebtor
-                    .Individual = YesNoType.Boolean_False
+                    .Individual = YesNoType.No
                     .PNDType = ePNDType.None
 
                 End With
@@ -1273,12 +1273,12 @@ Exit_Sub:
                     .TaxIDCode = typCreditor.ABN
                     .CompBranch = typCreditor.CompBranch
                     .TxnDate = Now
-                    .Claimable = YesNoType.Boolean_True
+                    .Claimable = YesNoType.Yes
                     .Overseas = CType(typCreditor.IsOverseasCreditor, YesNoType)
                     .Individual = CType(typParam.FlagField1, YesNoType)
                     ' The PND type comes from the payment's one withholding form, so every WTax
                     ' line on the payment shares it.
-                    .PNDType = clsParamVar.GetEnum(typConnection, "WTAX_PNDTYPE", typCreditorPayment.WithholdingTaxForm.PNDTypeID, ReturnTypes.enumDevExValue, False)
+                    .PNDType = clsParamVar.GetEnum(typConnection, "WTAX_PNDTYPE", typCreditorPayment.WithholdingTaxForm.PNDTypeID, ReturnTypes.NumField1, False)
 
                 End With
 
@@ -1429,9 +1429,9 @@ Exit_Sub:
                         .TaxIDCode = typPromptPayment.TaxID
                         .CompBranch = typPromptPayment.CompBranch
                         .TxnDate = Now
-                        .Claimable = YesNoType.Boolean_True
-                        .Overseas = YesNoType.Boolean_False
-                        .Individual = YesNoType.Boolean_False
+                        .Claimable = YesNoType.Yes
+                        .Overseas = YesNoType.No
+                        .Individual = YesNoType.No
                         .PNDType = ePNDType.None
                         .Status = eThaiTaxStatus.Normal
 
@@ -1496,12 +1496,12 @@ Exit_Sub:
                     .TaxIDCode = typPromptPayment.WithholdingTaxForm.TaxID
                     .CompBranch = typPromptPayment.WithholdingTaxForm.CompBranch
                     .TxnDate = Now
-                    .Claimable = YesNoType.Boolean_True
-                    .Overseas = YesNoType.Boolean_False
+                    .Claimable = YesNoType.Yes
+                    .Overseas = YesNoType.No
                     ' The payee counts as an individual exactly when the withholding form's
                     ' CompBranch is blank.
                     .Individual = clsCommonFunctions.BooleanToYesNo(typPromptPayment.WithholdingTaxForm.CompBranch = "", typConnection)
-                    .PNDType = clsParamVar.GetEnum(typConnection, "WTAX_PNDTYPE", typPromptPayment.WithholdingTaxForm.PNDTypeID, ReturnTypes.enumDevExValue, False)
+                    .PNDType = clsParamVar.GetEnum(typConnection, "WTAX_PNDTYPE", typPromptPayment.WithholdingTaxForm.PNDTypeID, ReturnTypes.NumField1, False)
 
                 End With
 
@@ -1573,9 +1573,9 @@ Exit_Sub:
                         .TaxIDCode = typReconciliationExtra.ABN
                         .CompBranch = typReconciliationExtra.CompBranch
                         .TxnDate = Now
-                        .Claimable = YesNoType.Boolean_True
-                        .Overseas = YesNoType.Boolean_False
-                        .Individual = YesNoType.Boolean_False
+                        .Claimable = YesNoType.Yes
+                        .Overseas = YesNoType.No
+                        .Individual = YesNoType.No
                         .PNDType = ePNDType.None
 
                     End With
@@ -1604,9 +1604,9 @@ Exit_Sub:
                             .TaxIDCode = typReconciliationExtra.ABN
                             .CompBranch = typReconciliationExtra.CompBranch
                             .TxnDate = Now
-                            .Claimable = YesNoType.Boolean_True
-                            .Overseas = YesNoType.Boolean_False
-                            .Individual = YesNoType.Boolean_False
+                            .Claimable = YesNoType.Yes
+                            .Overseas = YesNoType.No
+                            .Individual = YesNoType.No
                             .PNDType = ePNDType.None
 
                         End With
@@ -1651,7 +1651,7 @@ Exit_Sub:
             ' The note reads "<translated Cancelled>: <reason description>", both taken from
             ' parameters.
             sCancelNote = typConnection.prmParameters.GetParamClass("INV_CANCEL_REASON", lCancelReasonID).Description
-            sCancelled = typConnection.prmParameters.GetParamClass("TRANSLATIONS", SearchParam_SortByTypes.RelationField1, "Cancelled").Description
+            sCancelled = typConnection.prmParameters.GetParamClass("TRANSLATIONS", SearchParam_SortByTypes.Code, "Cancelled").Description
 
             Call SetCommonVariables(typConnection)
             typInvHeader = clsInvoiceHeader.GetFMS_InvoiceHeader(lInvoiceID, typConnection)

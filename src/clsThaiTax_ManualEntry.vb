@@ -13,7 +13,7 @@ Public Class clsThaiTax_ManualEntry
             ' Only the False (not empty) case reads data. True falls through and leaves every
             ' field at its default.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Error_Occured
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Case DBConnector.TrueFalseErrorType.False

@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports CentralHandlerLibrary.Handler
 Imports ICS_Enums.ICSEnums
 
@@ -14,14 +14,14 @@ Public Class clsThirdPartyDocument
     ''' If a read fails partway, the exception is reported and the object comes back with only the
     ''' fields set before that point.
     ''' </summary>
-    Public Shared Function Populate_ThirdPartyDocument(ByVal dtsDataset As DataSet, ByVal typConnection As DBConnector.clsConnectionVars, Optional ByVal iRow As Integer = 0) As cls_ThirdPartyDocument
+    Public Shared Function Populate_ThirdPartyDocument(ByVal dtsDataset As DataSet, ByVal typConnection As clsConnectionVars, Optional ByVal iRow As Integer = 0) As cls_ThirdPartyDocument
         Dim typReturnVars As New cls_ThirdPartyDocument
         Try
             With typConnection
 
                 Select Case .dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                    Case TrueFalseErrorType.Exists
+                    Case TrueFalseErrorType.False
 
                         ' An iRow past the last row throws here, which is caught below and gives a
                         ' blank object.
@@ -67,7 +67,7 @@ Public Class clsThirdPartyDocument
                         If Not IsDBNull(drRow.Item("DateCreated")) Then typReturnVars.DateCreated = CDate(drRow.Item("DateCreated"))
                         drRow = Nothing
 
-                    Case TrueFalseErrorType.Err
+                    Case TrueFalseErrorType.Error
 
                         .chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
@@ -84,7 +84,7 @@ Public Class clsThirdPartyDocument
     ''' or rolls it back and reports. When True, the caller must commit or roll back after a False
     ''' result. An exception rolls back in either case.
     ''' </summary>
-    Public Shared Function UpdateThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As DBConnector.clsConnectionVars, Optional ByVal bWithinTransaction As Boolean = False) As Boolean
+    Public Shared Function UpdateThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As clsConnectionVars, Optional ByVal bWithinTransaction As Boolean = False) As Boolean
         Dim bReturnValue As Boolean = False
         Try
             With typConnection
@@ -117,7 +117,7 @@ Public Class clsThirdPartyDocument
     ''' saved in that order inside one transaction, so a failure at any step rolls back the earlier
     ''' ones when this method owns the transaction.
     ''' </summary>
-    Public Shared Function InsertThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As DBConnector.clsConnectionVars, Optional ByVal bWithinTransaction As Boolean = False) As Boolean
+    Public Shared Function InsertThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As clsConnectionVars, Optional ByVal bWithinTransaction As Boolean = False) As Boolean
         Dim bReturnValue As Boolean = False
         Try
             With typConnection
@@ -161,7 +161,7 @@ Public Class clsThirdPartyDocument
     ''' instead of an empty string, so the caller still gets runnable SQL. The column list and the
     ''' value list must stay in the same order, one for one.
     ''' </summary>
-    Public Shared Function GetSQL_Insert_ThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As DBConnector.clsConnectionVars) As String
+    Public Shared Function GetSQL_Insert_ThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As clsConnectionVars) As String
         Dim sSql As String = ""
         Dim typDatadictionary As cls_ThirdPartyDocument
         Try
@@ -256,7 +256,7 @@ Public Class clsThirdPartyDocument
     ''' Builds the UPDATE text. It overwrites every column except ID, including DateCreated, so the
     ''' object should hold the values read from the stored row.
     ''' </summary>
-    Public Shared Function GetSQL_Update_ThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As DBConnector.clsConnectionVars) As String
+    Public Shared Function GetSQL_Update_ThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As clsConnectionVars) As String
         Dim sSql As String = ""
         Dim typDatadictionary As cls_ThirdPartyDocument
         Try
@@ -319,7 +319,7 @@ Public Class clsThirdPartyDocument
     ''' <summary>
     ''' Removes only the header row with the object's ID.
     ''' </summary>
-    Public Shared Function GetSQL_Delete_ThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As DBConnector.clsConnectionVars) As String
+    Public Shared Function GetSQL_Delete_ThirdPartyDocument(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As clsConnectionVars) As String
         Dim sSql As String = ""
         Try
             sSql = " DELETE [ThirdPartyDocument] "
@@ -337,7 +337,7 @@ Public Class clsThirdPartyDocument
     ''' own keyword. For example, " WHERE [ID] = 42" gives "... FROM [ThirdPartyDocument]  WHERE
     ''' [ID] = 42".
     ''' </summary>
-    Public Shared Function GetSQL_ThirdPartyDocument(ByVal typConnection As DBConnector.clsConnectionVars, Optional ByVal sCondition As String = "") As String
+    Public Shared Function GetSQL_ThirdPartyDocument(ByVal typConnection As clsConnectionVars, Optional ByVal sCondition As String = "") As String
         Dim sSql As String = ""
         Try
             sSql = " SELECT "
@@ -387,7 +387,7 @@ Public Class clsThirdPartyDocument
     ''' Wraps the ID into a WHERE clause for the overload below. An ID of 42 becomes " WHERE [ID] =
     ''' 42".
     ''' </summary>
-    Public Shared Function GetThirdPartyDocument(ByVal lThirdPartyDocumentID As Long, ByVal typConnection As DBConnector.clsConnectionVars) As cls_ThirdPartyDocument
+    Public Shared Function GetThirdPartyDocument(ByVal lThirdPartyDocumentID As Long, ByVal typConnection As clsConnectionVars) As cls_ThirdPartyDocument
         Dim typReturnValue As New cls_ThirdPartyDocument
         Try
             typReturnValue = GetThirdPartyDocument(" WHERE [ID] = " & lThirdPartyDocumentID, typConnection)
@@ -401,7 +401,7 @@ Public Class clsThirdPartyDocument
     ''' Only the first returned row is mapped, so a clause matching several rows yields the first
     ''' one. A clause matching none yields a blank object.
     ''' </summary>
-    Public Shared Function GetThirdPartyDocument(ByVal sSearchClause As String, ByVal typConnection As DBConnector.clsConnectionVars) As cls_ThirdPartyDocument
+    Public Shared Function GetThirdPartyDocument(ByVal sSearchClause As String, ByVal typConnection As clsConnectionVars) As cls_ThirdPartyDocument
         Dim typReturnValue As New cls_ThirdPartyDocument
         Try
             Dim sSql As String = ""
@@ -418,7 +418,7 @@ Public Class clsThirdPartyDocument
     ''' the record being edited. With the default of 0, every row is checked. For example, editing
     ''' ID 42 without changing its number returns False, because only row 42 matches.
     ''' </summary>
-    Public Shared Function IsExist_ThirdPartyDocument(ByVal sCode As String, ByVal typConnection As DBConnector.clsConnectionVars, Optional ByVal lExceptID As Long = 0) As Boolean
+    Public Shared Function IsExist_ThirdPartyDocument(ByVal sCode As String, ByVal typConnection As clsConnectionVars, Optional ByVal lExceptID As Long = 0) As Boolean
         Dim bFoundDuplicates As Boolean = False
         Try
             Dim sSql As String = ""
@@ -430,18 +430,18 @@ Public Class clsThirdPartyDocument
             ' A query error is reported and returns False, the same as finding no duplicate.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsResult)
 
-                Case TrueFalseErrorType.Exists
+                Case TrueFalseErrorType.False
 
                     Return True
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
 
                     With typConnection
                         .chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End With
                     Return False
 
-                Case TrueFalseErrorType.None
+                Case TrueFalseErrorType.True
 
                     Return False
 
@@ -456,7 +456,7 @@ Public Class clsThirdPartyDocument
     ''' Writes a PDF of the invoice through the ThirdPartyInvoice report and returns True only if
     ''' the file exists afterwards.
     ''' </summary>
-    Public Shared Function ThirdPartyInvoicePDF(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As DBConnector.clsConnectionVars, Optional ByVal sPathAndFileName As String = "") As Boolean
+    Public Shared Function ThirdPartyInvoicePDF(ByVal typThirdPartyDocument As cls_ThirdPartyDocument, ByVal typConnection As clsConnectionVars, Optional ByVal sPathAndFileName As String = "") As Boolean
         ThirdPartyInvoicePDF = True
         Try
             ' When no path is given, the file goes to C:\Temp under a name built from the invoice
@@ -464,11 +464,11 @@ Public Class clsThirdPartyDocument
             If sPathAndFileName = "" Then sPathAndFileName = "C:\Temp\TPI" & typThirdPartyDocument.InvoiceNumber & ".pdf"
             If IO.File.Exists(sPathAndFileName) Then ThirdPartyInvoicePDF = True
             ' Create The PDF
-            Dim ics As New ICS_Forms.clsICSForms(typConnection, Nothing, ICS_Enums.ICSEnums.enumICSFormsReportItem.ThirdPartyInvoice)
+            Dim ics As New ICS_Forms.clsICSForms(typConnection, Nothing, enumICSFormsReportItem.ThirdPartyInvoice)
             ' The report is filtered by the document ID, so the document must be saved before this
             ' is called.
             ics.Criteria.Item("ID") = typThirdPartyDocument.ID
-            ics.ReportDestination = ICS_Enums.ICSEnums.enumICSFormsOutputDestination.SaveToPDF
+            ics.ReportDestination = enumICSFormsOutputDestination.SaveToPDF
             ics.ReportFilename = sPathAndFileName
             ics.Print()
             ics.Dispose()

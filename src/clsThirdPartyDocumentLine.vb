@@ -20,9 +20,9 @@ Public Class clsThirdPartyDocumentLine
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                Case TrueFalseErrorType.FalseCase
+                Case TrueFalseErrorType.False
                     With dtsDataset.Tables(0).Rows(iRow)
                         typThirdPartyDocumentLine.ID = .Item("ID")
                         typThirdPartyDocumentLine.ThirdPartyDocumentID = .Item("ThirdPartyDocumentID")
@@ -340,12 +340,12 @@ Public Class clsThirdPartyDocumentLine
             ' FalseCase means the set is not empty, so a match exists. A failed query also gives
             ' False, the same as "no match".
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                     Return False
-                Case TrueFalseErrorType.FalseCase
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.TrueCase
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 

@@ -19,11 +19,11 @@ Public Class clsTill
         Try
             'Make sure there are records to allow population
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case ErrorPresent
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                 typConnection.dbcConnector.GetErrorException(), Critical)
                     Exit Try
-                Case Exists
+                Case DBConnector.TrueFalseErrorType.False
                     'Populate the object with values straight from the datatable
                     With dtsDataset.Tables(0).Rows(lRow)
                         typTill.ID = CType(.Item("ID"), Long)
@@ -306,14 +306,14 @@ Public Class clsTill
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case ErrorPresent
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), Critical)
                     ' Errors count as a match, so a duplicate check refuses the code rather than
                     ' letting it through.
                     Return True
-                Case Exists
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
-                Case NoRecord
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -383,22 +383,22 @@ Public Class clsTill
             Dim sSQL As String = ""
             ' Two rows are enough to tell a unique match from an ambiguous one, without fetching
             ' every match.
-            If eSearch <> eSearchField.FindFull Then sSQL += " SELECT TOP 2 * FROM ("
+            If eSearch <> eSearchField.ID Then sSQL += " SELECT TOP 2 * FROM ("
             sSQL += " SELECT "
             sSQL += "  [Till].[ID] "
             sSQL += ", [Till].[Code] "
             sSQL += ", [Till].[Description] "
             sSQL += " FROM [Till] "
-            If eSearch = eSearchField.FindFull Then
+            If eSearch = eSearchField.ID Then
                 ' FindFull looks the till up by lID, ignoring the code and description arguments.
                 sSQL += " WHERE [Till].[ID] = " & lID
             Else
                 sSQL += " ) As [Till] "
                 sSQL += " WHERE "
                 Select Case eSearch
-                    Case eSearchField.FindByCode
+                    Case eSearchField.Code
                         sSQL += " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.FindByDesc
+                    Case eSearchField.Description
                         sSQL += " Description = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
             End If
@@ -406,12 +406,12 @@ Public Class clsTill
             Dim dtsDataset As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case ErrorPresent
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException(), Critical)
                     Return False
-                Case NoRecord
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case Exists
+                Case DBConnector.TrueFalseErrorType.False
                     ' More than one match counts as not found, so a lookup by a shared description
                     ' never picks one arbitrarily.
                     If dtsDataset.Tables(0).Rows.Count > 1 Then Return False

@@ -12,7 +12,7 @@ Public Class clsTillRegister
         Try
             Dim udtEC As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-            If udtEC <> DBConnector.TrueFalseErrorType.ErrorOccurred Then
+            If udtEC <> DBConnector.TrueFalseErrorType.Error Then
                 If udtEC = DBConnector.TrueFalseErrorType.False Then
 
                     ' CInt throws for a row index beyond the Int32 range.

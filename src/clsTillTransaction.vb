@@ -25,11 +25,11 @@ Public Class clsTillTransaction
             ' An empty dataset returns a new object with every field at its default, so ID is 0.
             Dim yesNoDataset As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             Select Case yesNoDataset
-                Case TrueFalseErrorType.RCTrue
+                Case TrueFalseErrorType.True
                     '*************************************************************************************
                     ' Nothing to do 
                     '*************************************************************************************
-                Case TrueFalseErrorType.RCFalse
+                Case TrueFalseErrorType.False
 
                     '*************************************************************************************
                     ' Populate the data type with the requested row of the dataset
@@ -52,7 +52,7 @@ Public Class clsTillTransaction
                         typTillTransaction.DepositID = CLng(.Item("DepositID"))
                     End With
 
-                Case TrueFalseErrorType.RCError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -421,11 +421,11 @@ Public Class clsTillTransaction
 
             Dim dtsCount As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsCount)
-                Case TrueFalseErrorType.RCFalse
+                Case TrueFalseErrorType.False
                     dReturn = CDec(dtsCount.Tables(0).Rows(0).Item("Balance"))
                 ' An error and an empty result both give 0, so 0 alone does not show whether the
                 ' query ran.
-                Case TrueFalseErrorType.RCError, TrueFalseErrorType.RCTrue
+                Case TrueFalseErrorType.Error, TrueFalseErrorType.True
                     dReturn = 0.0
             End Select
         Catch ex As Exception

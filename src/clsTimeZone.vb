@@ -35,7 +35,7 @@ Public Class clsTimeZone
             ' Only row lRow is read. An empty or failed DataSet returns a new, unpopulated
             ' cls_TimeZone rather than Nothing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Success
+                Case TrueFalseErrorType.False
                     'Pull DataTable out of the DataSet
                     dtrdatarow = dtsDataset.Tables(0).Rows(CInt(lRow))
 
@@ -59,7 +59,7 @@ Public Class clsTimeZone
 
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.None
+                Case TrueFalseErrorType.True
                     'An empty DataSet was found.
 
             End Select
@@ -446,9 +446,9 @@ Public Class clsTimeZone
                     ' A database error also returns False, which callers cannot tell apart from
                     ' "no duplicate".
                     Return False
-                Case TrueFalseErrorType.Success
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.None
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 
@@ -485,7 +485,7 @@ Public Class clsTimeZone
 
             ' Identifier searches use lID. Code and Description searches use sCode and
             ' sDescription.
-            If eSearch = AdvancedTextBox.eSearchField.Identifier Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 strSQL &= " WHERE [TimeZone].[ID] = " & CStr(lID)
             Else
                 strSQL &= " WHERE "
@@ -502,12 +502,12 @@ Public Class clsTimeZone
             Dim dtsDataset As DataSet = chlHandler.DatabaseObject.GetDataSet(strSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.None
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' Several matches, which is possible when searching by Description, return
                     ' False and leave all ByRef arguments unchanged.

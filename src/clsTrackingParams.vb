@@ -94,14 +94,14 @@ Public Class clsTrackingParams
             ' A dataset error is reported but does not stop the status list from loading. It only
             ' prevents the language ID from being recorded.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsLoc)
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Exclamation)
                     bOK = False
                 ' An empty list is neither reported nor treated as a failure. All location IDs
                 ' then stay at their current values.
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     'we have a problem
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' It's ok
                     For intCtr = 0 To dsLoc.Tables(0).Rows.Count - 1
                         With dsLoc.Tables(0).Rows(intCtr)
@@ -135,12 +135,12 @@ Public Class clsTrackingParams
             dsLoc = typConnection.prmParameters.GetParamDataset("TRACKING_STATUS", True)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsLoc)
-                Case TrueFalseErrorType.Errors
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Exclamation)
                     bOK = False
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     'we have a problem
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' It's ok
                     For intCtr = 0 To dsLoc.Tables(0).Rows.Count - 1
                         With dsLoc.Tables(0).Rows(intCtr)

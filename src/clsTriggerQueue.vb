@@ -17,12 +17,12 @@ Public Class clsTriggerQueue
             With dtsDataset
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                    Case TrueFalseErrorType.Empty 'back from function without error but no data
+                    Case TrueFalseErrorType.True 'back from function without error but no data
 
-                    Case TrueFalseErrorType.Filled
+                    Case TrueFalseErrorType.False
                         typData = Populate_TriggerQueue(.Tables(0).Rows(iRow), typConnection)
 
-                    Case TrueFalseErrorType.Err 'error in function
+                    Case TrueFalseErrorType.Error 'error in function
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
 
                 End Select
@@ -325,7 +325,7 @@ Public Class clsTriggerQueue
 
             Dim dtsResult As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
-            If (typConnection.dbcConnector.DatasetIsEmpty(dtsResult) = TrueFalseErrorType.Filled) Then
+            If (typConnection.dbcConnector.DatasetIsEmpty(dtsResult) = TrueFalseErrorType.False) Then
                 iResult = gcmlFunction.GetValue(CStr(dtsResult.Tables(0).Rows(0).Item("TriggerQueueCount")), 0)
             End If
 

@@ -18,10 +18,10 @@ Public Class clsTriggerQueue_ManifestLine
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.No
+                Case DBConnector.TrueFalseErrorType.False
                     ' An iRow past the last row throws here; the exception is caught and the
                     ' blank record is returned. A cast failure further down returns the record
                     ' with only the fields set so far.

@@ -17,10 +17,10 @@ Public Class clsTriggerQueue_ManifestLines_Consolidated
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.ErrorOccurred
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.No
+                Case DBConnector.TrueFalseErrorType.False
                     ' An iRow beyond the row count throws and is reported, returning the blank
                     ' record. A failed cast partway through leaves only the earlier fields
                     ' set.

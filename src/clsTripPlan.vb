@@ -27,7 +27,7 @@ Public Class clsTripPlan
             eErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
             Select Case eErrorType
-                Case DBConnector.TrueFalseErrorType.No_Error
+                Case DBConnector.TrueFalseErrorType.True
                     drwDataRow = dtsDataset.Tables(0).Rows(lRow)
 
                     typTMS_TripPlan.ID = drwDataRow.Item("ID")
@@ -78,7 +78,7 @@ Public Class clsTripPlan
                     ' decide whether the manifests need a new status.
                     typTMS_TripPlan._PreviousStatusID = typTMS_TripPlan.StatusID
                     drwDataRow = Nothing
-                Case DBConnector.TrueFalseErrorType.Found_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
 
@@ -189,9 +189,9 @@ Public Class clsTripPlan
                 etType = typConnection.dbcConnector.DatasetIsEmpty(dtsTripPlan)
                 ' If the read-back finds no row, the save still goes on and TripPlanNo is left as
                 ' it was. Only a query error stops it.
-                If etType = DBConnector.TrueFalseErrorType.Found_Error Then
+                If etType = DBConnector.TrueFalseErrorType.Error Then
                     bFoundError = False
-                ElseIf etType = DBConnector.TrueFalseErrorType.No_Error Then
+                ElseIf etType = DBConnector.TrueFalseErrorType.True Then
                     typTMS_TripPlan.TripPlanNo = dtsTripPlan.Tables(0).Rows(0).Item("TripPlanNo").ToString
                 End If
             End If
@@ -368,9 +368,9 @@ Public Class clsTripPlan
             ' DatasetIsEmpty reports an empty result as Record_Found. That branch does nothing,
             ' and Case Else handles the rows.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTrips)
-                Case DBConnector.TrueFalseErrorType.Record_Found
+                Case DBConnector.TrueFalseErrorType.False
 
-                Case DBConnector.TrueFalseErrorType.Found_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Sub
 
@@ -541,14 +541,14 @@ Public Class clsTripPlan
             ' DatasetIsEmpty returns Record_Found for an empty result, which means no clash.
             ' No_Error means a clashing row was found.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTripPlan)
-                Case DBConnector.TrueFalseErrorType.Record_Found
+                Case DBConnector.TrueFalseErrorType.False
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.Found_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.No_Error
+                Case DBConnector.TrueFalseErrorType.True
                     typConnection.chlHandler.MLMsg_Handler("clsTripPlan_1", MsgBoxStyle.Exclamation, dtsTripPlan.Tables(0).Rows(0).Item("TripPlanNo").ToString)
                     Return False
 
@@ -616,7 +616,7 @@ Public Class clsTripPlan
 
             dtsTrip = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTrip)
-                Case DBConnector.TrueFalseErrorType.No_Error
+                Case DBConnector.TrueFalseErrorType.True
                     drwTrip = dtsTrip.Tables(0).Rows(0)
                     GetManifestTripDetails.ID = drwTrip("ID")
                     GetManifestTripDetails.TripPlanNo = drwTrip("TripPlanNo").ToString
@@ -625,7 +625,7 @@ Public Class clsTripPlan
                                                                                           typConnection)
                     drwTrip = Nothing
 
-                Case DBConnector.TrueFalseErrorType.Found_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Function
 
@@ -947,7 +947,7 @@ Public Class clsTripPlan
             dtsTripPlan = typConnection.dbcConnector.GetDataSet(sSQL)
             etType = typConnection.dbcConnector.DatasetIsEmpty(dtsTripPlan)
             Select Case etType
-                Case DBConnector.TrueFalseErrorType.No_Error
+                Case DBConnector.TrueFalseErrorType.True
                     ' The stored status must still be the one the caller saw. If the row is
                     ' missing, this check passes and the UPDATE below matches nothing.
                     If dtsTripPlan.Tables(0).Rows(0).Item("StatusID") <> lExistStatusID Then
@@ -955,7 +955,7 @@ Public Class clsTripPlan
                         Return False
                     End If
 
-                Case DBConnector.TrueFalseErrorType.Found_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             End Select
@@ -968,12 +968,12 @@ Public Class clsTripPlan
                 dtsTripPlan = typConnection.dbcConnector.GetDataSet(sSQL)
                 etType = typConnection.dbcConnector.DatasetIsEmpty(dtsTripPlan)
                 Select Case etType
-                    Case DBConnector.TrueFalseErrorType.No_Error
+                    Case DBConnector.TrueFalseErrorType.True
                         typConnection.chlHandler.MLMsg_Handler("clsTripPlan_2", MsgBoxStyle.Exclamation)
                         Return False
 
-                    Case DBConnector.TrueFalseErrorType.Record_Found
-                    Case DBConnector.TrueFalseErrorType.Found_Error
+                    Case DBConnector.TrueFalseErrorType.False
+                    Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
                 End Select
@@ -1035,12 +1035,12 @@ Public Class clsTripPlan
 
             ' Does the user want to search by code or description?
             Select Case eSearch
-                Case AdvancedTextBox.eSearchField.Search_ID
+                Case AdvancedTextBox.eSearchField.ID
                     sSQL = sSQL & " WHERE [TMS_TripPlan].[ID] = " & lID
                 Case Else
                     sSQL = sSQL & " WHERE "
                     Select Case eSearch
-                        Case AdvancedTextBox.eSearchField.Search_Code
+                        Case AdvancedTextBox.eSearchField.Code
                             sSQL = sSQL & " TripPlanNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
                     End Select
@@ -1056,15 +1056,15 @@ Public Class clsTripPlan
 
             dtsRsVehType = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsRsVehType)
-                Case DBConnector.TrueFalseErrorType.Found_Error
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.Record_Found
+                Case DBConnector.TrueFalseErrorType.False
                     ' Record not found ...
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.No_Error
+                Case DBConnector.TrueFalseErrorType.True
                     ' return code and description to calling function ...
                     ' only populate this object IF only 1 record is found
                     If dtsRsVehType.Tables(0).Rows.Count > 1 Then

@@ -35,7 +35,7 @@ Public Class clsTripPlanBreakTypeVar
 	'---------------------------------------------------------------------------------------
 	Public Shared Function GetValue(ByVal eBreakType As eTripPlanBreakType, _
 									ByVal typConnection As clsConnectionVars, _
-                                    Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.lexicon_string) As String
+                                    Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
 
 		Dim sValue As String = ""
 

@@ -92,7 +92,7 @@ Public Class clsTyre
             ' An empty result matches no branch, so the caller gets a new cls_TMS_Tyre with
             ' default values rather than Nothing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)       'Test the result of DatasetIsEmpty.
-                Case DBConnector.TrueFalseErrorType.Failed
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                 Case DBConnector.TrueFalseErrorType.True
                     ' Only the row at lRow is read. The default 0 takes the first row of the first
@@ -594,7 +594,7 @@ Public Class clsTyre
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case DBConnector.TrueFalseErrorType.Failed
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                     Return True
                 Case DBConnector.TrueFalseErrorType.False
@@ -641,7 +641,7 @@ Public Class clsTyre
             Dim dtsList As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsList)
-                Case DBConnector.TrueFalseErrorType.Failed
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException)
                     Return False
                 Case DBConnector.TrueFalseErrorType.False

@@ -23,13 +23,13 @@ Public Class clsTyreRepairStatusVar
             LoadData(typConnection)
 
             ' Set status ids
-            StatusID_Entered = Val(GetValue(eTyreRepairStatus.Entered, ReturnTypes._ID, typConnection))
+            StatusID_Entered = Val(GetValue(eTyreRepairStatus.Entered, ReturnTypes.ID, typConnection))
             ' GetValue returns an empty string when no single row has the matching Numfield1,
             ' and Val of an empty string is 0. So a missing or duplicated status leaves its ID
             ' at 0.
-            StatusID_Repaired = Val(GetValue(eTyreRepairStatus.Repaired, ReturnTypes._ID, typConnection))
-            StatusID_Completed = Val(GetValue(eTyreRepairStatus.Completed, ReturnTypes._ID, typConnection))
-            StatusID_Cancelled = Val(GetValue(eTyreRepairStatus.Cancelled, ReturnTypes._ID, typConnection))
+            StatusID_Repaired = Val(GetValue(eTyreRepairStatus.Repaired, ReturnTypes.ID, typConnection))
+            StatusID_Completed = Val(GetValue(eTyreRepairStatus.Completed, ReturnTypes.ID, typConnection))
+            StatusID_Cancelled = Val(GetValue(eTyreRepairStatus.Cancelled, ReturnTypes.ID, typConnection))
 
             ' Set Initalised Flag so not to perform Startup again for this run of the Funcs DLL
             _bInitialised = True
@@ -87,24 +87,24 @@ Public Class clsTyreRepairStatusVar
                 ' Zero or several matching rows return an empty string.
                 If .Count = 1 Then
                     Select Case eReturnField
-                        Case ReturnTypes._Code : GetValue = .Item(0)("Code").ToString
-                        Case ReturnTypes._Description : GetValue = .Item(0)("Description").ToString
-                        Case ReturnTypes._ID : GetValue = .Item(0)("ID").ToString
-                        Case ReturnTypes._NumField1 : GetValue = .Item(0)("NumField1").ToString
-                        Case ReturnTypes._NumField2 : GetValue = .Item(0)("NumField2").ToString
-                        Case ReturnTypes._NumField3 : GetValue = .Item(0)("NumField3").ToString
-                        Case ReturnTypes._NumField4 : GetValue = .Item(0)("NumField4").ToString
-                        Case ReturnTypes._NumField5 : GetValue = .Item(0)("NumField5").ToString
-                        Case ReturnTypes._FlagField1 : GetValue = .Item(0)("FlagField1").ToString
-                        Case ReturnTypes._FlagField2 : GetValue = .Item(0)("FlagField2").ToString
-                        Case ReturnTypes._FlagField3 : GetValue = .Item(0)("FlagField3").ToString
-                        Case ReturnTypes._FlagField4 : GetValue = .Item(0)("FlagField4").ToString
-                        Case ReturnTypes._FlagField5 : GetValue = .Item(0)("FlagField5").ToString
-                        Case ReturnTypes._TextField1 : GetValue = .Item(0)("TextField1").ToString
-                        Case ReturnTypes._TextField2 : GetValue = .Item(0)("TextField2").ToString
-                        Case ReturnTypes._TextField3 : GetValue = .Item(0)("TextField3").ToString
-                        Case ReturnTypes._TextField4 : GetValue = .Item(0)("TextField4").ToString
-                        Case ReturnTypes._TextField5 : GetValue = .Item(0)("TextField5").ToString
+                        Case ReturnTypes.Code : GetValue = .Item(0)("Code").ToString
+                        Case ReturnTypes.Description : GetValue = .Item(0)("Description").ToString
+                        Case ReturnTypes.ID : GetValue = .Item(0)("ID").ToString
+                        Case ReturnTypes.NumField1 : GetValue = .Item(0)("NumField1").ToString
+                        Case ReturnTypes.NumField2 : GetValue = .Item(0)("NumField2").ToString
+                        Case ReturnTypes.NumField3 : GetValue = .Item(0)("NumField3").ToString
+                        Case ReturnTypes.NumField4 : GetValue = .Item(0)("NumField4").ToString
+                        Case ReturnTypes.NumField5 : GetValue = .Item(0)("NumField5").ToString
+                        Case ReturnTypes.FlagField1 : GetValue = .Item(0)("FlagField1").ToString
+                        Case ReturnTypes.FlagField2 : GetValue = .Item(0)("FlagField2").ToString
+                        Case ReturnTypes.FlagField3 : GetValue = .Item(0)("FlagField3").ToString
+                        Case ReturnTypes.FlagField4 : GetValue = .Item(0)("FlagField4").ToString
+                        Case ReturnTypes.FlagField5 : GetValue = .Item(0)("FlagField5").ToString
+                        Case ReturnTypes.TextField1 : GetValue = .Item(0)("TextField1").ToString
+                        Case ReturnTypes.TextField2 : GetValue = .Item(0)("TextField2").ToString
+                        Case ReturnTypes.TextField3 : GetValue = .Item(0)("TextField3").ToString
+                        Case ReturnTypes.TextField4 : GetValue = .Item(0)("TextField4").ToString
+                        Case ReturnTypes.TextField5 : GetValue = .Item(0)("TextField5").ToString
                     End Select
                 End If
 

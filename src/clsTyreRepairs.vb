@@ -26,13 +26,13 @@ Public Class clsTyreRepairs
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     'error in dataset
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.True_Value
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.False_Value
+                Case TrueFalseErrorType.False
                     rowTyreRepairs = dtsDataset.Tables(0).Rows(CInt(lRow))
 
                     With rowTyreRepairs
@@ -396,7 +396,7 @@ Public Class clsTyreRepairs
 
             ' For code and description searches, TOP 2 is enough to tell a single match from
             ' several without reading every row.
-            If Not (eSearch = eSearchField.Search_ID_OR_List) Then
+            If Not (eSearch = eSearchField.ID) Then
                 sSQL = sSQL & " SELECT TOP 2 * FROM ("
             End If
 
@@ -405,7 +405,7 @@ Public Class clsTyreRepairs
             sSQL = sSQL & ", [TMS_TyreRepairs].[RepairNo] "
             sSQL = sSQL & " FROM [TMS_TyreRepairs] "
 
-            If eSearch = eSearchField.Search_ID_OR_List Then
+            If eSearch = eSearchField.ID Then
 
                 sSQL = sSQL & " WHERE [TMS_TyreRepairs].[ID] = " & lID
 
@@ -415,11 +415,11 @@ Public Class clsTyreRepairs
                 sSQL = sSQL & " WHERE "
                 Select Case eSearch
 
-                    Case eSearchField.Search_Code
+                    Case eSearchField.Code
                         ' Code and description searches both match on RepairNo.
                         sSQL = sSQL & " RepairNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
-                    Case eSearchField.Search_Description
+                    Case eSearchField.Description
                         sSQL = sSQL & " RepairNo = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
 
                 End Select
@@ -430,14 +430,14 @@ Public Class clsTyreRepairs
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsTyreRepairs)
 
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case TrueFalseErrorType.True_Value
+                Case TrueFalseErrorType.True
                     Return False
 
-                Case TrueFalseErrorType.False_Value
+                Case TrueFalseErrorType.False
                     ' An ambiguous match returns False and leaves the ByRef values unchanged.
                     If dtsTyreRepairs.Tables(0).Rows.Count > 1 Then
                         'more than one found
@@ -504,16 +504,16 @@ Public Class clsTyreRepairs
 
                 ' Errors return True so the calling save stops instead of creating a duplicate
                 ' open repair.
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     'if we have an error assume that entry already exists!
                     Return True
 
-                Case TrueFalseErrorType.True_Value
+                Case TrueFalseErrorType.True
                     'entry doesnt exist
                     Return False
 
-                Case TrueFalseErrorType.False_Value
+                Case TrueFalseErrorType.False
                     'entry exists
                     Return True
 
@@ -548,11 +548,11 @@ Public Class clsTyreRepairs
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTyreRepairs)
 
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True_Value
+                Case TrueFalseErrorType.True
 
-                Case TrueFalseErrorType.False_Value
+                Case TrueFalseErrorType.False
                     ' A NULL total becomes an empty string, and Val of that is 0. Val reads
                     ' "125.50" as 125.5 and stops at the first character it cannot read.
                     decTotalCost = CDec(Val(dtsTyreRepairs.Tables(0).Rows(0)("TotalCost").ToString))

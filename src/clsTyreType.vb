@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 Imports ICS_Enums.Enums
 Imports CentralHandlerLibrary.Handler
 
@@ -32,9 +32,9 @@ Public Class clsTyreType
         Try
             ' False_Result means the dataset is not empty, so only that case reads a row.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.False_Result
+                Case TrueFalseErrorType.False
                     ' lRow must be a valid row index. An out-of-range index throws and is
                     ' caught below, which returns the default object.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -298,12 +298,12 @@ Public Class clsTyreType
             sSQL = GetSQL_TMS_TyreType(" WHERE Code = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND ID <> " & lTyreTypeID, typConnection)
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 ' True_Result means the dataset is empty, so no other record holds the code.
-                Case TrueFalseErrorType.True_Result
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.False_Result
+                Case TrueFalseErrorType.False
                     Return True
             End Select
         Catch ex As Exception

@@ -542,7 +542,7 @@ Public Class clsUnavailableDates
                 ' stored: ID 0, inactive and with no reason.
                 typUnavailDate = typUnavailableDate
                 typUnavailDate.ID = 0
-                typUnavailDate.Active = ICS_Enums.ICSEnums.YesNoType.NoValue
+                typUnavailDate.Active = DBConnector.YesNoType.No
                 typUnavailDate.UnavailReasonID = 0
             End If
 
@@ -563,7 +563,7 @@ Public Class clsUnavailableDates
                 End If
 
                 If blnIsWeekend = True Then
-                    typMFGReason = typConnection.prmParameters.GetParamClass("UNAVAILABLE_REASON", ManageParameters.SearchParam_SortByTypes.Sort_DefaultFirst, ManageParameters.enumSortOptionIDs.SortOption_DefaultFirst)
+                    typMFGReason = typConnection.prmParameters.GetParamClass("UNAVAILABLE_REASON", ManageParameters.SearchParam_SortByTypes.NumField1, ManageParameters.enumSortOptionIDs.SortOption_DefaultFirst)
                     If typMFGReason.ID = 0 Then
                         typConnection.chlHandler.MLMsg_Handler("clsUnavailableDays_1", MsgBoxStyle.Exclamation)
                         ' Callers must handle Nothing here: a weekend with no default

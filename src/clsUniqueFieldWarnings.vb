@@ -262,7 +262,7 @@ Public Class clsUniqueFieldWarnings
       End If
 
       ' Cancelled customer orders never count as duplicates.
-      Dim clsTempCustOrder As clsCustomerOrder = clsCustomerOrder.GetCustomerOrder("WHERE " & sSearchField & " = " & _sFieldValue & _
+      Dim clsTempCustOrder As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrder("WHERE " & sSearchField & " = " & _sFieldValue & _
                                                                                    " AND  OperationalStatusID <> " & clsCustomerOrderPhysicalStatusVariables.GetStatusID(eCustOrdPhysicalStatus.Cancelled, _typConnection) & _
                                                                                    sPerCustomerCheck & _sFromUpdateCheck & sIDCheck, _typConnection, False)
 
@@ -292,7 +292,7 @@ Public Class clsUniqueFieldWarnings
       End If
 
       ' Stock orders in Cancelled or Exception status never count as duplicates.
-      Dim clsTempStockOrder As clsStockOrder = clsStockOrder.GetStockOrder("WHERE " & sSearchField & " = " & _sFieldValue & _
+      Dim clsTempStockOrder As cls_StockOrder = clsStockOrder.GetStockOrder("WHERE " & sSearchField & " = " & _sFieldValue & _
                                                                                   " AND  StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Cancelled, _typConnection, ManageParameters.ReturnTypes.Code) & _
                                                                                   " AND StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Exception, _typConnection, ManageParameters.ReturnTypes.Code) & _
                                                                                   sPerCustomerCheck & _sFromUpdateCheck & sIDCheck, _typConnection, False)
@@ -330,7 +330,7 @@ Public Class clsUniqueFieldWarnings
       End If
 
       ' Cancelled consignments never count as duplicates.
-      Dim clsTempConsign As clsConsignment = clsConsignment.GetConsignment("WHERE " & sSearchField & " = " & _sFieldValue & _
+      Dim clsTempConsign As cls_TMS_Consignment = clsConsignment.GetConsignment("WHERE " & sSearchField & " = " & _sFieldValue & _
                                                                                   " AND  PhysicalStatusID <> " & clsConsignmentStatusVar.GetValue(eConsignOperStatus.Cancelled, ManageParameters.ReturnTypes.Code, _typConnection) & _
                                                                                   sPerCustomerCheck & _sFromUpdateCheck & sIDCheck, _typConnection, False)
 

@@ -25,11 +25,11 @@ Public Class clsUnmatchedBarcodes
 
             Select Case typresult
 
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
 
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the first table in the dataset is read.
                     With dtsDataset.Tables(0)
                         For Each MyRow As DataRow In .Rows
@@ -388,17 +388,17 @@ Public Class clsUnmatchedBarcodes
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     ' An error returns False, the same as not found, so callers cannot tell the
                     ' two apart.
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
                     ' False_ means the dataset has rows, so the barcode already exists.
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.True_
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
             End Select

@@ -2,7 +2,7 @@ Option Explicit On
 
 Imports CentralHandlerLibrary
 Imports DBConnector
-Imports LANTAVIA_Enums
+Imports ICS_Enums
 Imports DBStructure.clsCommonFunctions
 Imports Pricing
 
@@ -743,7 +743,7 @@ Public Class clsUpdateProductCosts
 		Try
 
 			Dim defDefaulValue As clsDefaultValueVar = New clsDefaultValueVar(typConnection, "PRODUCT_COST")
-			If Val(defDefaulValue.GetValue("NEVER_AUTOMATE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsParamVar.GetID(typConnection, "YESNO", clsYesNoEnum.eYesNo.Yes, ManageParameters.ReturnTypes.Code, False) Then
+			If Val(defDefaulValue.GetValue("NEVER_AUTOMATE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsParamVar.GetID(typConnection, "YESNO", YesNoType.Yes, ManageParameters.ReturnTypes.Code, False) Then
 				Exit Try
 			End If
 			If Not clsModulesInstalled.IsModuleInst(enumLANTAVIAModules.MFG, typConnection, False) Then Exit Try

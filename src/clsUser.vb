@@ -66,9 +66,9 @@ Public Class clsUser
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return 0
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     Return 0
-                Case DBConnector.TrueFalseErrorType.NoError
+                Case DBConnector.TrueFalseErrorType.False
                     ' If several rows match, only the first ID is used.
                     intResult = tblUser.Tables(0).Rows(0)("ID")
                     Return intResult
@@ -100,7 +100,7 @@ Public Class clsUser
             Select Case typConnection.dbcConnector.DatasetIsEmpty(tblUser)
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.NoError
+                Case DBConnector.TrueFalseErrorType.False
                     sResult = tblUser.Tables(0).Rows(0)("Username")
             End Select
 
@@ -129,7 +129,7 @@ Public Class clsUser
             Select Case typConnection.dbcConnector.DatasetIsEmpty(tblUser)
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.NoError
+                Case DBConnector.TrueFalseErrorType.False
                     sResult = tblUser.Tables(0).Rows(0)("Email")
             End Select
 

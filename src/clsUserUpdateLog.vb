@@ -32,7 +32,7 @@ Public Class clsUserUpdateLog
 			' Looks up the USER_UPDATE_LOG_REF_TYPE Param whose value matches the enum. If the
 			' lookup fails, ReferenceTypeID stays 0, and StampUserUpdate and ReplaceIDValues then
 			' return False without touching the database.
-			Dim lRefType As Long = _typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.SearchParam_Types_VALUE, RefType, SearchParam_SortByTypes.SearchParam_SortByCode)
+			Dim lRefType As Long = _typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.NumField1, RefType, SearchParam_SortByTypes.ID)
 
 			_eRefType = RefType
 			_typUserUpdateLog.ReferenceTypeID = lRefType
@@ -62,13 +62,13 @@ Public Class clsUserUpdateLog
 			' other type reads header entries only.
 			Select Case _eRefType
 				Case eUserUpdateReferenceType.FML_QA_AnswersHeader
-					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.SearchParam_Types_VALUE, eUserUpdateReferenceType.FML_QA_AnswersLine, SearchParam_SortByTypes.SearchParam_SortByCode).ToString)
+					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.NumField1, eUserUpdateReferenceType.FML_QA_AnswersLine, SearchParam_SortByTypes.ID).ToString)
 					bReloadMostRecent = True
 				Case eUserUpdateReferenceType.FML_QC_IntervalHeader
-					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.SearchParam_Types_VALUE, eUserUpdateReferenceType.FML_QC_IntervalCheckpoint, SearchParam_SortByTypes.SearchParam_SortByCode).ToString)
+					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.NumField1, eUserUpdateReferenceType.FML_QC_IntervalCheckpoint, SearchParam_SortByTypes.ID).ToString)
 					bReloadMostRecent = True
 				Case eUserUpdateReferenceType.TMS_QA_AnswersHeader
-					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.SearchParam_Types_VALUE, eUserUpdateReferenceType.ADT_QA_AnswersLine, SearchParam_SortByTypes.SearchParam_SortByCode).ToString)
+					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.NumField1, eUserUpdateReferenceType.ADT_QA_AnswersLine, SearchParam_SortByTypes.ID).ToString)
 					bReloadMostRecent = True
 				Case Else
 					' all other types will have no lines.
@@ -106,7 +106,7 @@ Public Class clsUserUpdateLog
 
 			' Only an error stops here. An empty result still falls through to the view below.
 			Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsUserLog)
-				Case DBConnector.TrueFalseErrorType.ErrorOccured
+				Case DBConnector.TrueFalseErrorType.Error
 					_typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Exit Try
 				Case Else
@@ -136,18 +136,18 @@ Public Class clsUserUpdateLog
 	End Function
 
 	''' <summary>
-	''' Returns False without writing when UpdateType is None or when either Param lookup resolved
+	''' Returns False without writing when UpdateType is Undefined or when either Param lookup resolved
 	''' to 0.
 	''' </summary>
-	Public Function StampUserUpdate(UpdateType As eUserUpdateType, ReferenceID As Long, SubRefID As Long, UserID As Long, dtUpdated As DateTime?) As Boolean
+	Public Function StampUserUpdate(UpdateType As eUserUpdateType, ReferenceID As Long, SubRefID As Long, UserID As Long, Optional dtUpdated As DateTime? = Nothing) As Boolean
 
 		Dim bResult As Boolean = False
 		Try
 
-			If UpdateType = eUserUpdateType.None Then Exit Try
+			If UpdateType = eUserUpdateType.Undefined Then Exit Try
 			If _typUserUpdateLog.ReferenceTypeID = 0 Then Exit Try
 
-			Dim lUpdateTypeID As Long = _typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_TYPE", SearchParam_Types.SearchParam_Types_VALUE, UpdateType, SearchParam_SortByTypes.SearchParam_SortByCode)
+			Dim lUpdateTypeID As Long = _typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_TYPE", SearchParam_Types.NumField1, UpdateType, SearchParam_SortByTypes.ID)
 			If lUpdateTypeID = 0 Then Exit Try
 
 			_typUserUpdateLog.UpdateUserID = UserID
@@ -211,7 +211,7 @@ Public Class clsUserUpdateLog
 		Try
 
 			Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.ErrorOccured
+				Case DBConnector.TrueFalseErrorType.Error
 					_typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Exit Try
 				Case DBConnector.TrueFalseErrorType.True
@@ -442,7 +442,7 @@ Public Class clsUserUpdateLog
 		Dim Result As New cls_UserUpdateLog
 		Try
 
-			Dim lTypeID As Long = _typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_TYPE", SearchParam_Types.SearchParam_Types_VALUE, UpdateType, SearchParam_SortByTypes.SearchParam_SortByCode)
+			Dim lTypeID As Long = _typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_TYPE", SearchParam_Types.NumField1, UpdateType, SearchParam_SortByTypes.ID)
 
 			Dim sSearch As String = " WHERE "
 			sSearch &= " ReferenceTypeID = " & _typUserUpdateLog.ReferenceTypeID

@@ -17,7 +17,7 @@ Public Class clsVehicleType
         Dim typTMS_VehicleType As New cls_TMS_VehicleType
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.DBError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                                     typConnection.dbcConnector.GetErrorException, _
                                                                     MsgBoxStyle.Critical)
@@ -407,7 +407,7 @@ Public Class clsVehicleType
             sSQL &= " SELECT "
             ' The ( opened here is closed by ") AS TMS_VehicleType" in the Else branch below. Both
             ' places test the same fldID condition and must change together.
-            If eSearch <> AdvancedTextBox.eSearchField.fldID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 ' TOP 2 is enough to tell one match from several. More than one matching row makes
                 ' the lookup return False rather than pick one.
                 sSQL &= " TOP 2 * FROM (SELECT "
@@ -423,7 +423,7 @@ Public Class clsVehicleType
 
             ' An ID lookup does not filter on Active, so a record that points at a deactivated
             ' vehicle type still resolves. Code lookups below accept only active rows.
-            If eSearch = AdvancedTextBox.eSearchField.fldID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 ' An ID lookup has no derived table and no TOP, because ID identifies at most one
                 ' row.
                 sSQL &= " WHERE [TMS_VehicleType].[ID] = " & lID
@@ -431,7 +431,7 @@ Public Class clsVehicleType
                 sSQL &= ") AS TMS_VehicleType WHERE "
 
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.fldCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL &= " Code = " & typConnection.dbcConnector.Str2SQL(sCode)
 
                 End Select
@@ -444,7 +444,7 @@ Public Class clsVehicleType
 
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.DBError
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                                                                      typConnection.dbcConnector.GetErrorException, _
                                                                      MsgBoxStyle.Critical)

@@ -18,7 +18,7 @@ Public Class clsVouchers
             ' For an empty result or a query error, the new cls_Vouchers is returned with its
             ' default values.
             Dim eResult As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If eResult = TrueFalseErrorType.Error_Exists Then
+            If eResult = TrueFalseErrorType.Error Then
                 Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 GoTo Populate_Vouchers_Exit
             ElseIf eResult = TrueFalseErrorType.True Then
@@ -391,7 +391,7 @@ InsertVouchers_Exit:
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             With typConnection.dbcConnector
                 Dim iDataResult As TrueFalseErrorType = .DatasetIsEmpty(dtsData)
-                If iDataResult = TrueFalseErrorType.Error_Exists Then
+                If iDataResult = TrueFalseErrorType.Error Then
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                     GoTo GetVoucherNo_Exit
                 ElseIf iDataResult = TrueFalseErrorType.True Then
@@ -555,7 +555,7 @@ GetVoucherNo_Exit:
             Dim dts As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             With typConnection.dbcConnector
                 Dim iDataResult As TrueFalseErrorType = .DatasetIsEmpty(dts)
-                If iDataResult = TrueFalseErrorType.Error_Exists Then
+                If iDataResult = TrueFalseErrorType.Error Then
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                     ' A failed query counts as the number existing, so a duplicate check
                     ' blocks the save rather than letting it through.
@@ -584,7 +584,7 @@ GetVoucherNo_Exit:
             Dim sSQL As String = ""
             ' Code searches are wrapped in TOP 2, so a single extra row is enough to tell a
             ' unique match from an ambiguous one.
-            If eSearch <> AdvancedTextBox.eSearchField.eSearchID Then sSQL = sSQL & " SELECT TOP 2" & " * FROM ("
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then sSQL = sSQL & " SELECT TOP 2" & " * FROM ("
 
             sSQL = sSQL & " SELECT "
             sSQL = sSQL & "  [Vouchers].[ID] "
@@ -592,13 +592,13 @@ GetVoucherNo_Exit:
             sSQL = sSQL & " FROM [Vouchers] "
 
             ' An ID search matches at most one row and is not wrapped.
-            If eSearch = AdvancedTextBox.eSearchField.eSearchID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE [Vouchers].[ID] = " & lID
             Else
                 sSQL = sSQL & " )" & " As [Vouchers] "
                 sSQL = sSQL & " WHERE "
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.eSearchCode
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL &= " VoucherNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 End Select
             End If
@@ -607,7 +607,7 @@ GetVoucherNo_Exit:
 
             With chlHandler.DatabaseObject
                 Dim iDataResult As TrueFalseErrorType = .DatasetIsEmpty(dtsData)
-                If iDataResult = TrueFalseErrorType.Error_Exists Then
+                If iDataResult = TrueFalseErrorType.Error Then
                     Call chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 ElseIf iDataResult = TrueFalseErrorType.True Then

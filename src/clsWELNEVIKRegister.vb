@@ -17,7 +17,7 @@ Public Class clsWELNEVIKRegister
     ''' Creates the register for the selected invoices. It sets ID and RegisterNo on the passed
     ''' header, stores the generated file and offers to save it.
     ''' </summary>
-    Public Shared Function Insert_WELNEVIKRegister(ByRef typWELNEVIKRegisterHeader As cls_WELNEVIKRegisterHeader, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As Boolean
+    Public Shared Function Insert_WELNEVIKRegister(ByRef typWELNEVIKRegisterHeader As cls_WELNEVIKRegisterHeader, ByVal typConnection As clsConnectionVars) As Boolean
         Dim bSuccess As Boolean = False
         Try
             Dim sSQL As String = ""
@@ -111,7 +111,7 @@ Public Class clsWELNEVIKRegister
     ''' Fills WELNEVIK.Detail with one line per consignment of the selected invoices. Returns True only
     ''' when at least one consignment is found.
     ''' </summary>
-    Public Shared Function Build_WELNEVIKFile_Lines(ByRef typWELNEVIKRegisterHeader As cls_WELNEVIKRegisterHeader, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As Boolean
+    Public Shared Function Build_WELNEVIKFile_Lines(ByRef typWELNEVIKRegisterHeader As cls_WELNEVIKRegisterHeader, ByVal typConnection As clsConnectionVars) As Boolean
         Dim bSuccess As Boolean = False
 
         Try
@@ -120,7 +120,7 @@ Public Class clsWELNEVIKRegister
 
             Dim dsResult As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim tfeTrueFalseError As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dsResult)
-            If tfeTrueFalseError = TrueFalseErrorType.Fail Then
+            If tfeTrueFalseError = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             ElseIf tfeTrueFalseError = TrueFalseErrorType.False Then
                 typWELNEVIKRegisterHeader.WELNEVIK.Detail = New cls_WELNEVIK_Detail() {}
@@ -155,7 +155,7 @@ Public Class clsWELNEVIKRegister
         Return bSuccess
     End Function
 
-    Public Shared Function GetSQL_GetConsignmentIDs(ByVal typWELNEVIKRegisterHeader As cls_WELNEVIKRegisterHeader, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars)
+    Public Shared Function GetSQL_GetConsignmentIDs(ByVal typWELNEVIKRegisterHeader As cls_WELNEVIKRegisterHeader, ByVal typConnection As clsConnectionVars)
         Dim sSQL As String = ""
 
         Try
@@ -193,7 +193,7 @@ Public Class clsWELNEVIKRegister
         Return sSQL
     End Function
 
-    Private Shared Function SaveWELNEVIKFile(ByRef stbFileContent As String, ByVal sDefaultFilename As String, ByVal typConnection As CentralHandlerLibrary.clsConnectionVars) As Boolean
+    Private Shared Function SaveWELNEVIKFile(ByRef stbFileContent As String, ByVal sDefaultFilename As String, ByVal typConnection As clsConnectionVars) As Boolean
         Dim bSuccess As Boolean = False
         Try
 
@@ -288,7 +288,7 @@ Public Class clsWELNEVIKRegister
 
             ' The value is cached in a shared field, and 0 means it has not been looked up yet.
             If lInvCredType_Invoice = 0 Then
-                lInvCredType_Invoice = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.Invoice_InvCred_Type, 1, 6)
+                lInvCredType_Invoice = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, 1, 6)
             End If
 
             sSQL = sSQL & " SELECT * "
@@ -355,7 +355,7 @@ Public Class clsWELNEVIKRegister
             dsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Dim tfeTrueFalseError As TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dsData)
-            If tfeTrueFalseError = TrueFalseErrorType.Fail Then
+            If tfeTrueFalseError = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
             ElseIf tfeTrueFalseError = TrueFalseErrorType.False Then

@@ -25,8 +25,8 @@ Public Class clsWMSConsolCharge
         Dim typWMS_ConsolCharge As New cls_WMS_ConsolCharge
         Try
             Dim tefState As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If tefState <> DBConnector.TrueFalseErrorType.DBC_ERROR Then
-                If tefState = DBConnector.TrueFalseErrorType.DBC_FALSE Then
+            If tefState <> DBConnector.TrueFalseErrorType.Error Then
+                If tefState = DBConnector.TrueFalseErrorType.False Then
                     Dim dtrRecord As DataRow = dtsDataset.Tables(0).Rows(lRow)
                     typWMS_ConsolCharge.ID = dtrRecord("ID")
                     typWMS_ConsolCharge.ChargeNo = dtrRecord("ChargeNo").ToString
@@ -180,8 +180,8 @@ Public Class clsWMSConsolCharge
             Dim strSQL As String = ""
             Dim strLockedBy As String = ""
             ' Any CheckLock result other than DBC_FALSE, an error included, is treated as locked.
-            If clsRecordLock.CheckLock(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.PARAM_RETURN_BY_REF, 202, SearchParam_SortByTypes.PARAM_SORT_BY_NONE), _
-                                      lConsolChargeID, False, typConnection, strLockedBy, "", 0) <> DBConnector.TrueFalseErrorType.DBC_FALSE Then
+            If clsRecordLock.CheckLock(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, 202, SearchParam_SortByTypes.ID), _
+                                      lConsolChargeID, False, typConnection, strLockedBy, "", 0) <> DBConnector.TrueFalseErrorType.False Then
                 typConnection.chlHandler.MLMsg_Handler("stdRecordLocked", MsgBoxStyle.Exclamation, strLockedBy)
                 CancelWMS_ConsolCharge = False
                 Exit Function
@@ -423,11 +423,11 @@ Public Class clsWMSConsolCharge
             strSQL = GetSQL_FindDocumentsToInclude(typWMS_ConsolCharge, typConnection)
             dtsFindDocsToInclude = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFindDocsToInclude)
-                Case DBConnector.TrueFalseErrorType.DBC_ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                          typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.TrueFalseErrorType.DBC_TRUE
+                Case DBConnector.TrueFalseErrorType.True
                     'No Documents can be found! Spit an error message out.
                     typConnection.chlHandler.MLMsg_Handler("clsWMSConsolCharge_1", MsgBoxStyle.Exclamation)
                     Return False
@@ -436,14 +436,14 @@ Public Class clsWMSConsolCharge
                     'Check for documents that are currently locked.  If they are, spit out an error message.
 
                     lCustomerOrderRecordLockType = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", _
-                                                                                               SearchParam_Types.PARAM_RETURN_BY_REF, _
+                                                                                               SearchParam_Types.NumField1, _
                                                                                                33, _
-                                                                                               SearchParam_SortByTypes.PARAM_SORT_BY_NONE))
+                                                                                               SearchParam_SortByTypes.ID))
 
                     lStockOrderRecordLockType = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", _
-                                                                                               SearchParam_Types.PARAM_RETURN_BY_REF, _
+                                                                                               SearchParam_Types.NumField1, _
                                                                                                59, _
-                                                                                               SearchParam_SortByTypes.PARAM_SORT_BY_NONE))
+                                                                                               SearchParam_SortByTypes.ID))
                     For Each typDocument As DataRow In dtsFindDocsToInclude.Tables(0).Rows
                         Select Case typDocument("DocumentType").ToString
                             Case "1"
@@ -456,13 +456,13 @@ Public Class clsWMSConsolCharge
                         ' order stops the whole charge with no rows created. Any result other than
                         ' DBC_FALSE, an error included, counts as locked.
                         If clsRecordLock.CheckLock(lRecordLockType, typDocument("DocumentID"), False, typConnection, _
-                                              strLockedBy, "", 0) <> DBConnector.TrueFalseErrorType.DBC_FALSE Then
+                                              strLockedBy, "", 0) <> DBConnector.TrueFalseErrorType.False Then
                             ' Each message line holds the reference of the document's type, from
                             ' the WMS_DOCUMENT_TYPE parameter, followed by the lock holder.
                             strReference = clsParamVar.GetValue(typConnection, "WMS_DOCUMENT_TYPE", _
-                                                              ReturnTypes.PARAM_RETURN_BY_ID, _
+                                                              ReturnTypes.ID, _
                                                               Val(typDocument("DocumentType").ToString), _
-                                                              ReturnTypes.PARAM_RETURN_BY_REF, False, False)
+                                                              ReturnTypes.Value, False, False)
                             'Build up a string for the error message. List each document number that's locked.
                             strDocuments = strDocuments & vbTab & strReference & " locked by " & strLockedBy & vbNewLine
                         End If
@@ -590,11 +590,11 @@ Public Class clsWMSConsolCharge
             ' below, qualify. GetSQL_RollbackCustomerOrders restores this same financial status,
             ' which makes the orders of a cancelled or regenerated charge eligible again.
             GetSQL_CustomerOrderLines = GetSQL_CustomerOrderLines & " AND CustomerOrder.FinancialStatusID = " & _
-                                         clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 2, ReturnTypes.PARAM_RETURN_BY_ID, False) & vbNewLine
+                                         clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 2, ReturnTypes.NumField1, False) & vbNewLine
             GetSQL_CustomerOrderLines = GetSQL_CustomerOrderLines & " AND CustomerOrder.OperationalStatusID IN(" & _
-                                         clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 6, ReturnTypes.PARAM_RETURN_BY_ID, False)
-            GetSQL_CustomerOrderLines = GetSQL_CustomerOrderLines & ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 9, ReturnTypes.PARAM_RETURN_BY_ID, False)
-            GetSQL_CustomerOrderLines = GetSQL_CustomerOrderLines & ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 7, ReturnTypes.PARAM_RETURN_BY_ID, False) & ")" & vbNewLine
+                                         clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 6, ReturnTypes.NumField1, False)
+            GetSQL_CustomerOrderLines = GetSQL_CustomerOrderLines & ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 9, ReturnTypes.NumField1, False)
+            GetSQL_CustomerOrderLines = GetSQL_CustomerOrderLines & ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 7, ReturnTypes.NumField1, False) & ")" & vbNewLine
             ' The range is inclusive by whole days. FromDate is cut to midnight and ToDate is
             ' pushed to its end of day, so a ToDate entered with a time of 09:00 still takes
             ' orders despatched later that day. The other three sub-queries use the same bounds on
@@ -633,11 +633,11 @@ Public Class clsWMSConsolCharge
             GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & " AND CustomerOrder.WarehouseID = " & typRecord.WarehouseID & vbNewLine
             GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & " AND CustomerOrderExtraCharges.ChargeID > 0 " & vbNewLine
             GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & " AND CustomerOrder.FinancialStatusID = " & _
-                                                clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 2, ReturnTypes.PARAM_RETURN_BY_ID, False) & vbNewLine
+                                                clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 2, ReturnTypes.NumField1, False) & vbNewLine
             GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & " AND CustomerOrder.OperationalStatusID IN(" & _
-                                                clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 6, ReturnTypes.PARAM_RETURN_BY_ID, False)
-            GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 9, ReturnTypes.PARAM_RETURN_BY_ID, False)
-            GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 7, ReturnTypes.PARAM_RETURN_BY_ID, False) & ")" & vbNewLine
+                                                clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 6, ReturnTypes.NumField1, False)
+            GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 9, ReturnTypes.NumField1, False)
+            GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 7, ReturnTypes.NumField1, False) & ")" & vbNewLine
             GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & " AND CustomerOrder.DespatchDate >= " & typConnection.dbcConnector.Date2SQL(typRecord.FromDate.Date) & vbNewLine
             GetSQL_CustomerOrderExtraCharges = GetSQL_CustomerOrderExtraCharges & " AND CustomerOrder.DespatchDate <= " & typConnection.dbcConnector.Date2SQL(clsCommonFunctions.DateEndofDay(typRecord.ToDate, typConnection)) & vbNewLine
 
@@ -676,9 +676,9 @@ Public Class clsWMSConsolCharge
             ' Stock orders must be at this financial status and at a single order status.
             ' GetSQL_RollbackStockOrders restores this financial status when a charge is cleared.
             GetSQL_StockOrderLines = GetSQL_StockOrderLines & " AND StockOrder.FinancialStatusID = " & _
-                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 2, ReturnTypes.PARAM_RETURN_BY_ID, False) & vbNewLine
+                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 2, ReturnTypes.NumField1, False) & vbNewLine
             GetSQL_StockOrderLines = GetSQL_StockOrderLines & " AND StockOrder.StatusID =" & _
-                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", 2, ReturnTypes.PARAM_RETURN_BY_ID, False) & vbNewLine
+                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", 2, ReturnTypes.NumField1, False) & vbNewLine
             GetSQL_StockOrderLines = GetSQL_StockOrderLines & " AND StockOrder.ReceiptDate >= " & typConnection.dbcConnector.Date2SQL(typRecord.FromDate.Date) & vbNewLine
             GetSQL_StockOrderLines = GetSQL_StockOrderLines & " AND StockOrder.ReceiptDate <= " & typConnection.dbcConnector.Date2SQL(clsCommonFunctions.DateEndofDay(typRecord.ToDate, typConnection)) & vbNewLine
 
@@ -712,9 +712,9 @@ Public Class clsWMSConsolCharge
             GetSQL_StockOrderExtraCharges = GetSQL_StockOrderExtraCharges & " AND StockOrder.WarehouseID = " & typRecord.WarehouseID & vbNewLine
             GetSQL_StockOrderExtraCharges = GetSQL_StockOrderExtraCharges & " AND StockOrderExtraCharges.ChargeID > 0 " & vbNewLine
             GetSQL_StockOrderExtraCharges = GetSQL_StockOrderExtraCharges & " AND StockOrder.FinancialStatusID = " & _
-                                            clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 2, ReturnTypes.PARAM_RETURN_BY_ID, False) & vbNewLine
+                                            clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 2, ReturnTypes.NumField1, False) & vbNewLine
             GetSQL_StockOrderExtraCharges = GetSQL_StockOrderExtraCharges & " AND StockOrder.StatusID =" & _
-                                            clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", 2, ReturnTypes.PARAM_RETURN_BY_ID, False) & vbNewLine
+                                            clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", 2, ReturnTypes.NumField1, False) & vbNewLine
             GetSQL_StockOrderExtraCharges = GetSQL_StockOrderExtraCharges & " AND StockOrder.ReceiptDate >= " & typConnection.dbcConnector.Date2SQL(typRecord.FromDate.Date) & vbNewLine
             GetSQL_StockOrderExtraCharges = GetSQL_StockOrderExtraCharges & " AND StockOrder.ReceiptDate <= " & typConnection.dbcConnector.Date2SQL(clsCommonFunctions.DateEndofDay(typRecord.ToDate, typConnection)) & vbNewLine
 
@@ -779,7 +779,7 @@ Public Class clsWMSConsolCharge
         GetSQL_RollbackCustomerOrders = ""
         Try
             GetSQL_RollbackCustomerOrders = "UPDATE CustomerOrder SET FinancialStatusID = " & _
-                                                    clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 2, ReturnTypes.PARAM_RETURN_BY_ID, False)
+                                                    clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 2, ReturnTypes.NumField1, False)
             GetSQL_RollbackCustomerOrders = GetSQL_RollbackCustomerOrders & " FROM WMS_ConsolChargeDoc "
             GetSQL_RollbackCustomerOrders = GetSQL_RollbackCustomerOrders & " INNER JOIN CustomerOrder ON CustomerOrder.ID = WMS_ConsolChargeDoc.DocumentID "
             GetSQL_RollbackCustomerOrders = GetSQL_RollbackCustomerOrders & " WHERE WMS_ConsolChargeDoc.ConsolChargeID = " & typWMS_ConsolCharge.ID
@@ -788,7 +788,7 @@ Public Class clsWMSConsolCharge
             ' moved to any other value is left as it is, even though its link row is deleted
             ' straight after.
             GetSQL_RollbackCustomerOrders = GetSQL_RollbackCustomerOrders & " AND CustomerOrder.FinancialStatusID = " & _
-                                                                                     clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 7, ReturnTypes.PARAM_RETURN_BY_ID, False)
+                                                                                     clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_FINANCIAL_STATUS", 7, ReturnTypes.NumField1, False)
         Catch exError As Exception
             GetSQL_RollbackCustomerOrders = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod.Name & "'"
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, exError, MsgBoxStyle.Critical)
@@ -799,7 +799,7 @@ Public Class clsWMSConsolCharge
         GetSQL_RollbackStockOrders = ""
         Try
             GetSQL_RollbackStockOrders = "UPDATE StockOrder SET FinancialStatusID = " & _
-                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 2, ReturnTypes.PARAM_RETURN_BY_ID, False)
+                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 2, ReturnTypes.NumField1, False)
             GetSQL_RollbackStockOrders = GetSQL_RollbackStockOrders & " FROM WMS_ConsolChargeDoc "
             GetSQL_RollbackStockOrders = GetSQL_RollbackStockOrders & " INNER JOIN StockOrder ON StockOrder.ID = WMS_ConsolChargeDoc.DocumentID "
             GetSQL_RollbackStockOrders = GetSQL_RollbackStockOrders & " WHERE WMS_ConsolChargeDoc.ConsolChargeID = " & typWMS_ConsolCharge.ID
@@ -807,7 +807,7 @@ Public Class clsWMSConsolCharge
             ' Only stock orders still at this status are set back. Any other status is left
             ' unchanged while the link row is still deleted.
             GetSQL_RollbackStockOrders = GetSQL_RollbackStockOrders & " AND StockOrder.FinancialStatusID = " & _
-                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 7, ReturnTypes.PARAM_RETURN_BY_ID, False)
+                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 7, ReturnTypes.NumField1, False)
         Catch exError As Exception
             GetSQL_RollbackStockOrders = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod.Name & "'"
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, exError, MsgBoxStyle.Critical)
@@ -825,7 +825,7 @@ Public Class clsWMSConsolCharge
         Try
             Dim strSQL As String
             strSQL = ""
-            If eSearch <> eSearchField.SearchByID Then
+            If eSearch <> eSearchField.ID Then
                 ' TOP 2 is enough to tell one match from several. A second row makes the lookup
                 ' return False as ambiguous.
                 strSQL = " SELECT TOP 2 * FROM ("
@@ -838,26 +838,26 @@ Public Class clsWMSConsolCharge
             strSQL = strSQL & "   [WMS_ConsolCharge] "
 
             Dim dtsDataSet As DataSet
-            If eSearch = eSearchField.SearchByID Then
+            If eSearch = eSearchField.ID Then
                 strSQL = strSQL & " WHERE [WMS_ConsolCharge].[ID] = " & lID
             Else
                 strSQL = strSQL & " ) As [WMS_ConsolCharge] "
                 strSQL = strSQL & " WHERE "
                 Select Case eSearch
-                    Case eSearchField.SearchByCode
+                    Case eSearchField.Code
                         strSQL = strSQL & " [ChargeNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                 End Select
             End If
 
             dtsDataSet = chlHandler.DatabaseObject.GetDataSet(strSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataSet)
-                Case TrueFalseErrorType.DBC_ERROR
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                                  chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.DBC_TRUE
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.DBC_FALSE
+                Case TrueFalseErrorType.False
                     ' More than one row means the code was not unique, so nothing is filled in.
                     If dtsDataSet.Tables(0).Rows.Count > 1 Then
                         Return False

@@ -5,7 +5,7 @@ Public Class clsWMSConsolChargeDoc
             ' An empty result leaves every field at zero, so a miss returns an object with ID 0
             ' rather than Nothing.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Not_Empty
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow is not checked against the row count; an index past the end throws and
                     ' is reported by the catch below.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -16,9 +16,9 @@ Public Class clsWMSConsolChargeDoc
                         typWMS_ConsolChargeDoc.DocumentID = .Item("DocumentID")
                         typWMS_ConsolChargeDoc.DocumentType = .Item("DocumentType")
                     End With
-                Case DBConnector.TrueFalseErrorType.Empty
+                Case DBConnector.TrueFalseErrorType.True
                     'Do nothing
-                Case DBConnector.TrueFalseErrorType.ERROR
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

@@ -98,19 +98,19 @@ Public Class clsWMS_InvoicePrint
 
 				' Load messages
 				_dtsMessages = _typConnection.prmParameters.GetParamDataset("INVOICE_MESSAGE", True, True)
-				If _typConnection.dbcConnector.DatasetIsEmpty(_dtsMessages) = DBConnector.TrueFalseErrorType.Error_Occured Then
+				If _typConnection.dbcConnector.DatasetIsEmpty(_dtsMessages) = DBConnector.TrueFalseErrorType.Error Then
 					_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 				End If
 
 				' Get the Translated Words
-				_sContinued = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact_Param_Code, "(Cont.)")
-				_sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact_Param_Code, "Reprint")
+				_sContinued = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "(Cont.)")
+				_sReprint = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Reprint")
 
 				' Get the Charge Code Types
 				Dim dtsChargeCodes As DataSet
 				dtsChargeCodes = typConnection.prmParameters.GetParamDataset("SERVICE_CODE_TYPE", True, False)
 				Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsChargeCodes)
-					Case DBConnector.TrueFalseErrorType.Error_Occured
+					Case DBConnector.TrueFalseErrorType.Error
 						typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Case DBConnector.TrueFalseErrorType.False
 						For lRow As Integer = 0 To dtsChargeCodes.Tables(0).Rows.Count - 1
@@ -134,7 +134,7 @@ Public Class clsWMS_InvoicePrint
 				' Get the Actual Pallet Service Code
 				_lActualPalletStorageChargeID = clsClientPreferences.GetClientPrefDefaultID("ACTUAL_PALLET_SERVICE_CODE", typConnection)
 				' Get the Minimum Cubic Metre CHarge
-				_lMinStorageChargeID = CLng(_typConnection.prmParameters.GetParamID("SERVICE_CODE", SearchParam_Types.Exact_Param_Code, "MS", SearchParam_SortByTypes.NumField6))
+				_lMinStorageChargeID = CLng(_typConnection.prmParameters.GetParamID("SERVICE_CODE", SearchParam_Types.Code, "MS", SearchParam_SortByTypes.NumField6))
 
 				' Check if we need to use fuel levy.
 				If _lFuelLevyTypeID = 0 Then
@@ -144,15 +144,15 @@ Public Class clsWMS_InvoicePrint
 						_bUseFuelLevy = True
 					End If
 				End If
-				_sInvoice = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact_Param_Code, "Invoice")
-				_sAdjustment = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact_Param_Code, "Adjustment")
-				_sTaxInvoice = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact_Param_Code, "TAX INVOICE")
-				_sAdjustmentNote = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Exact_Param_Code, "ADJUSTMENT NOTE")
+				_sInvoice = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Invoice")
+				_sAdjustment = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "Adjustment")
+				_sTaxInvoice = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "TAX INVOICE")
+				_sAdjustmentNote = _typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, "ADJUSTMENT NOTE")
 
 				' Get default which will enable us to determine if we should the fuel levy for Wh. Invoices only. TI-5536
 				Dim iAddFLAndTransport As Integer = Val(typServiceChargeDefaults.GetValue("ADD_FL_AND_TRANSPORT_FOR_WH_INV", clsDefaultValueVar.EnumReturnValue.DefaultValue))
 				' This instance field is set only when the shared settings are reloaded.
-				_bAddFLAndTransport = (iAddFLAndTransport = _typConnection.prmParameters.GetParamID("YESNO", SearchParam_Types.Invoice_Code, CStr(clsYesNoVar.enumYesNo.Yes), SearchParam_SortByTypes.NumField6))
+				_bAddFLAndTransport = (iAddFLAndTransport = _typConnection.prmParameters.GetParamID("YESNO", SearchParam_Types.NumField1, CStr(DBConnector.YesNoType.Yes), SearchParam_SortByTypes.NumField6))
 			ElseIf clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, "WMS_INVOICE_PRINT_FORMAT", typConnection) Then
 				' Reload the Formats
 				LoadFormats()
@@ -344,7 +344,7 @@ Public Class clsWMS_InvoicePrint
 			Dim dtsFormats As DataSet
 			dtsFormats = _typConnection.prmParameters.GetParamDataset("WMS_INVOICE_PRINT_FORMAT", True, False)
 			Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsFormats)
-				Case DBConnector.TrueFalseErrorType.Error_Occured
+				Case DBConnector.TrueFalseErrorType.Error
 					_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 				Case DBConnector.TrueFalseErrorType.False
 					' Dimension some variables
@@ -647,7 +647,7 @@ Public Class clsWMS_InvoicePrint
 			End If
 
 			stbPage.Replace("%InvNo%", HttpUtility.HtmlEncode(_typInvoice.InvoiceNo))
-			stbPage.Replace("%CompBankName%", HttpUtility.HtmlEncode(_typConnection.prmParameters.GetParamID("FMS_BANK", SearchParam_Types.Exact_Param_ID, typAccount.BankID, SearchParam_SortByTypes.TextField1)))
+			stbPage.Replace("%CompBankName%", HttpUtility.HtmlEncode(_typConnection.prmParameters.GetParamID("FMS_BANK", SearchParam_Types.ID, typAccount.BankID, SearchParam_SortByTypes.TextField1)))
 			stbPage.Replace("%CompAccountName%", HttpUtility.HtmlEncode(typAccount.AccountName))
 			stbPage.Replace("%CompBSB%", HttpUtility.HtmlEncode(typAccount.BSBNo))
 			stbPage.Replace("%CompBankAccount%", HttpUtility.HtmlEncode(typAccount.AccountNo))
@@ -993,7 +993,7 @@ Public Class clsWMS_InvoicePrint
 			End If
 
 			stbPage.Replace("%InvNo%", HttpUtility.HtmlEncode(_typInvoice.InvoiceNo))
-			stbPage.Replace("%CompBankName%", HttpUtility.HtmlEncode(_typConnection.prmParameters.GetParamID("FMS_BANK", SearchParam_Types.Exact_Param_ID, typAccount.BankID, SearchParam_SortByTypes.TextField1)))
+			stbPage.Replace("%CompBankName%", HttpUtility.HtmlEncode(_typConnection.prmParameters.GetParamID("FMS_BANK", SearchParam_Types.ID, typAccount.BankID, SearchParam_SortByTypes.TextField1)))
 			stbPage.Replace("%CompBSB%", HttpUtility.HtmlEncode(typAccount.BSBNo))
 			stbPage.Replace("%CompBankAccount%", HttpUtility.HtmlEncode(typAccount.AccountNo))
 			stbPage.Replace("%CompanyFax%", HttpUtility.HtmlEncode(_typCompanyInfo.FaxNo))
@@ -1323,7 +1323,7 @@ Public Class clsWMS_InvoicePrint
 				sDefault = ""
 
 				Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsDocDetails)
-					Case DBConnector.TrueFalseErrorType.Error_Occured
+					Case DBConnector.TrueFalseErrorType.Error
 						_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Case DBConnector.TrueFalseErrorType.False
 
@@ -1343,7 +1343,7 @@ Public Class clsWMS_InvoicePrint
 
 				With _typInvoice.InvoiceLines(_iLineCounter).InvoiceSublines(_iSubLineCounter)
 
-					sProductGroup = _typConnection.prmParameters.GetParamID("PRODUCT_GROUP", ManageParameters.SearchParam_Types.Exact_Param_ID, Val(.TextField5), SearchParam_SortByTypes.Description)
+					sProductGroup = _typConnection.prmParameters.GetParamID("PRODUCT_GROUP", ManageParameters.SearchParam_Types.ID, Val(.TextField5), SearchParam_SortByTypes.Description)
 
 					stbPage.Append(sSubLine)
 
@@ -1463,7 +1463,7 @@ Public Class clsWMS_InvoicePrint
 			dtsStorage = GetStorageProductDetails(lServiceChargeID)
 
 			Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsStorage)
-				Case DBConnector.TrueFalseErrorType.Error_Occured
+				Case DBConnector.TrueFalseErrorType.Error
 					_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 				' Without storage data nothing is written and the height stays 0.
 				Case DBConnector.TrueFalseErrorType.True
@@ -1686,7 +1686,7 @@ Public Class clsWMS_InvoicePrint
 
 			dtsCharges = _typConnection.dbcConnector.GetDataSet(sSQL)
 
-			If _typConnection.dbcConnector.DatasetIsEmpty(dtsCharges) = DBConnector.TrueFalseErrorType.Error_Occured Then
+			If _typConnection.dbcConnector.DatasetIsEmpty(dtsCharges) = DBConnector.TrueFalseErrorType.Error Then
 				_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End If
 
@@ -1746,7 +1746,7 @@ Public Class clsWMS_InvoicePrint
 
 			dtsCharges = _typConnection.dbcConnector.GetDataSet(sSQLStr)
 
-			If _typConnection.dbcConnector.DatasetIsEmpty(dtsCharges) = DBConnector.TrueFalseErrorType.Error_Occured Then
+			If _typConnection.dbcConnector.DatasetIsEmpty(dtsCharges) = DBConnector.TrueFalseErrorType.Error Then
 				_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End If
 
@@ -1787,7 +1787,7 @@ Public Class clsWMS_InvoicePrint
 
 			dtsData = _typConnection.dbcConnector.GetDataSet(sSQL)
 
-			If _typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error_Occured Then
+			If _typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error Then
 				_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End If
 
@@ -1828,7 +1828,7 @@ Public Class clsWMS_InvoicePrint
 
 			dtsData = _typConnection.dbcConnector.GetDataSet(sSQL)
 
-			If _typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error_Occured Then
+			If _typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error Then
 				_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End If
 
@@ -1941,7 +1941,7 @@ Public Class clsWMS_InvoicePrint
 
 			dtsData = _typConnection.dbcConnector.GetDataSet(sSQL)
 
-			If _typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error_Occured Then
+			If _typConnection.dbcConnector.DatasetIsEmpty(dtsData) = DBConnector.TrueFalseErrorType.Error Then
 				_typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 			End If
 

@@ -27,7 +27,7 @@ Public Class clsWMS_ReceiptTransaction
                         typWMS_ReceiptTransaction.TransactionType = CInt(.Item("TransactionType"))
                     End With
 
-                Case DBConnector.TrueFalseErrorType.ErrorFound
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             End Select

@@ -16,8 +16,8 @@ Public Class clsWMS_StockRevaluation
         Try
             Dim eErrorType As TrueFalseErrorType
             eErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If eErrorType <> TrueFalseErrorType.Error_Encountered Then
-                If eErrorType = TrueFalseErrorType.TrueFalse_False Then
+            If eErrorType <> TrueFalseErrorType.Error Then
+                If eErrorType = TrueFalseErrorType.False Then
                     For Each drwRow As DataRow In dtsDataset.Tables(0).Rows
                         Dim typWMS_StockRevaluation As New cls_WMS_StockRevaluation
                         typWMS_StockRevaluation.ID = drwRow("ID")

@@ -13,9 +13,9 @@ Public Class clsWMS_StorageCharge_ServiceCharge
             ' DatasetIsEmpty returns three states, not a Boolean. TrueValue means there are no
             ' rows, so the blank object is returned without any error being reported.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TrueValue
+                Case DBConnector.TrueFalseErrorType.True
                 'do nothing
-                Case DBConnector.TrueFalseErrorType.FalseValue
+                Case DBConnector.TrueFalseErrorType.False
                     ' An iRow past the last row throws here. The Catch below reports it and the
                     ' blank object is still returned.
                     datRow = dtsDataset.Tables(0).Rows(iRow)
@@ -23,7 +23,7 @@ Public Class clsWMS_StorageCharge_ServiceCharge
                     typWMS_StorageCharge_ServiceCharge.StorageChargeID = datRow.Item("StorageChargeID")
                     typWMS_StorageCharge_ServiceCharge.ServiceChargeID = datRow.Item("ServiceChargeID")
 
-                Case DBConnector.TrueFalseErrorType.ErrorValue
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch excError As Exception

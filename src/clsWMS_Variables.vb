@@ -58,18 +58,18 @@ Public Class clsWMS_Variables
             '---------------------------------------------------------------------------
             'set up miscellaneous variables
             '---------------------------------------------------------------------------
-            _sExtraCharge = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.SEARCH_PARAM_FRIENDLY, "Extra Charge", ManageParameters.SearchParam_SortByTypes.SORT_BY_FRIENDLY_DESC)
+            _sExtraCharge = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Extra Charge", ManageParameters.SearchParam_SortByTypes.Description)
 
             'set up ID's for various parameters
             If _lCustOrdFinStatusID_PreInvoice > 0 Then Exit Sub
 
             'Invoice Run and Invoice record types IDs
-            _lInvRunTypeID = typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.SEARCH_PARAM_VALUE, "5", ManageParameters.SearchParam_SortByTypes.SORT_BY_FRIENDLY_ASC)
-            _lIMSInvRunTypeID = typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.SEARCH_PARAM_VALUE, "6", ManageParameters.SearchParam_SortByTypes.SORT_BY_FRIENDLY_ASC)
-            _lRecordTypeID_Invoice = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.SEARCH_PARAM_VALUE, "1", ManageParameters.SearchParam_SortByTypes.SORT_BY_FRIENDLY_ASC)
-            _lRecordTypeID_Credit = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.SEARCH_PARAM_VALUE, "2", ManageParameters.SearchParam_SortByTypes.SORT_BY_FRIENDLY_ASC)
+            _lInvRunTypeID = typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.NumField1, "5", ManageParameters.SearchParam_SortByTypes.ID)
+            _lIMSInvRunTypeID = typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.NumField1, "6", ManageParameters.SearchParam_SortByTypes.ID)
+            _lRecordTypeID_Invoice = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, "1", ManageParameters.SearchParam_SortByTypes.ID)
+            _lRecordTypeID_Credit = typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, "2", ManageParameters.SearchParam_SortByTypes.ID)
 
-            _lConsolidatedID = typConnection.prmParameters.GetParamID("INVOICE_TYPE", ManageParameters.SearchParam_Types.SEARCH_PARAM_VALUE, "2", ManageParameters.SearchParam_SortByTypes.SORT_BY_FRIENDLY_ASC)
+            _lConsolidatedID = typConnection.prmParameters.GetParamID("INVOICE_TYPE", ManageParameters.SearchParam_Types.NumField1, "2", ManageParameters.SearchParam_SortByTypes.ID)
 
             'Customer Order status Id's
             Dim dvParam As DataView
@@ -119,7 +119,7 @@ Public Class clsWMS_Variables
             Next i
             ' The physical receipt status comes from its own parameter type and is looked up by
             ' value. It is not read from the financial status list above.
-            _lReceiptPhysStatusID_Receipted = typConnection.prmParameters.GetParamID("STOCK_ORDER_STATUS", ManageParameters.SearchParam_Types.SEARCH_PARAM_VALUE, "2", ManageParameters.SearchParam_SortByTypes.SORT_BY_FRIENDLY_ASC)
+            _lReceiptPhysStatusID_Receipted = typConnection.prmParameters.GetParamID("STOCK_ORDER_STATUS", ManageParameters.SearchParam_Types.NumField1, "2", ManageParameters.SearchParam_SortByTypes.ID)
 
             'Service Charge Status ID's
             dvParam = typConnection.prmParameters.GetParamDataView("SERVICE_CHARGE_STATUS", True, False)

@@ -21,6 +21,18 @@ Public Class clsWarehouse
     ''' </summary>
     Private Shared _typWarehouseDefaults As clsDefaultValueVar
 
+    ''' <summary>
+    ''' Kinds of stock transaction, stored in WMS_StockTransaction.TransactionType and in the
+    ''' DocumentType of their WMS_StockDistribution rows. Those with a StockTransType keep its number.
+    ''' </summary>
+    Public Enum eTransactionTypes
+        Receipts = StockTransType.STOCKRECEIPT
+        StockMovement = StockTransType.STOCKMOVEMENT
+        Stock_Adjustment = StockTransType.STOCKADJUST
+        Reversal = 23
+        StockRollback = 24
+    End Enum
+
 #Region " Get Warehouse "
     ''' <summary>
     ''' Several warehouses may share a debtor; only the first row returned is used.
@@ -437,7 +449,7 @@ Public Class clsWarehouse
             dstDataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataSet)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case TrueFalseErrorType.False
@@ -470,7 +482,7 @@ Public Class clsWarehouse
                     bValue = (Val(dtsData.Tables(0).Rows(0)("SingleBinProduct").ToString)) = 1
                     Return bValue
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
@@ -498,7 +510,7 @@ Public Class clsWarehouse
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.True
                     bValue = False
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -680,7 +692,7 @@ Public Class clsWarehouse
                         End If
                     End With
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, conDB.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -1145,7 +1157,7 @@ Public Class clsWarehouse
 
             ' An ID search queries the table directly and ignores the search filters sSearch1
             ' and sSearch2.
-            If eSearch <> AdvancedTextBox.eSearchField.Field_ID Then
+            If eSearch <> AdvancedTextBox.eSearchField.ID Then
                 ' Code and description searches wrap the query in TOP 2. That is enough to
                 ' tell a unique match from an ambiguous one without reading every row.
                 sSQL &= " SELECT TOP 2 * FROM ("
@@ -1162,16 +1174,16 @@ Public Class clsWarehouse
             sSQL &= " LEFT JOIN [WMS_Warehouse_ML] ON [WMS_Warehouse_ML].[WMS_WarehouseID] = [WMS_Warehouse].[ID]"
             sSQL &= " AND [WMS_Warehouse_ML].[LanguageID] = " & chlHandler.Language.CurrentLanguageID & " " & vbNewLine
 
-            If eSearch = AdvancedTextBox.eSearchField.Field_ID Then
+            If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL &= " WHERE [WMS_Warehouse].[ID] = " & lID
             Else
                 sSQL &= " ) As [WMS_Warehouse] "
                 sSQL &= " WHERE "
 
                 Select Case eSearch
-                    Case AdvancedTextBox.eSearchField.Field_Code
+                    Case AdvancedTextBox.eSearchField.Code
                         sSQL &= " Code = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case AdvancedTextBox.eSearchField.Field_Description
+                    Case AdvancedTextBox.eSearchField.Description
                         sSQL &= " Description = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
 
@@ -1190,7 +1202,7 @@ Public Class clsWarehouse
             dstDataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dstDataSet)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
@@ -1255,7 +1267,7 @@ Public Class clsWarehouse
 
                 ' Child warehouses are added only when the parent/child setting equals the
                 ' system's Yes value.
-                If Val(typDefault.GetValue("PARENT_CHILD_WAREHOUSE_FUNCTIONALITY ", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ValueOnly)) Then
+                If Val(typDefault.GetValue("PARENT_CHILD_WAREHOUSE_FUNCTIONALITY ", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
 
                     lChildIDs = IncludeChildWarehouseRecords(lWarehouseID, typConnection)
 
@@ -1305,7 +1317,7 @@ Public Class clsWarehouse
             dstDataSet = conDB.GetDataSet(sSQL)
 
             Select Case conDB.DatasetIsEmpty(dstDataSet)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, conDB.GetErrorException, MsgBoxStyle.Critical)
                     ' The connector's stored error is cleared once it has been reported here,
                     ' and an empty list is returned.
@@ -1332,7 +1344,7 @@ Public Class clsWarehouse
             If typDefault Is Nothing Then
                 typDefault = New clsDefaultValueVar(typConnection, "WMS_GEN_DEFAULTS")
             End If
-            If typDefault.GetValue_DefaultValue("HIDE_ZERO_LINES") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ValueOnly) Then
+            If typDefault.GetValue_DefaultValue("HIDE_ZERO_LINES") = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 chkHideZeroLines.Visible = True
                 ' The box is ticked only when the hide value is set, the form is not in
                 ' stock-order mode and the system type is WMS. Otherwise a visible box keeps
@@ -1443,7 +1455,7 @@ Public Class clsWarehouse
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataSet)
                 Case TrueFalseErrorType.False
                     sICSWarehouseCode = dstDataSet.Tables(0).Rows(0)("ICSWarehouseCode").ToString
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
             Return sICSWarehouseCode
@@ -1475,7 +1487,7 @@ Public Class clsWarehouse
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataSet)
                 Case TrueFalseErrorType.False
                     sPrincipalWarehouseCode = dstDataSet.Tables(0).Rows(0)("PrincipalWarehouseCode").ToString
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
             ' With no mapping, a blank mapping or a query error, the warehouse's own Code is
@@ -1519,7 +1531,7 @@ Public Class clsWarehouse
                 Case TrueFalseErrorType.False
                     sOtherWarehouse = dtsData.Tables(0).Rows(0)("Code").ToString
                     Return True
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' Errors return True so a caller treats the link as taken. sOtherWarehouse
                     ' is then left unchanged.
@@ -1555,7 +1567,7 @@ Public Class clsWarehouse
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return True
             End Select
@@ -1596,7 +1608,7 @@ Public Class clsWarehouse
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.False
                     sWarehouseCode = dtsData.Tables(0).Rows(0)(0)
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -1624,7 +1636,7 @@ Public Class clsWarehouse
                 _typWarehouseDefaults = New clsDefaultValueVar(typConnection, "WAREHOUSE")
             End If
 
-            If Val(_typWarehouseDefaults.GetValue("USE_WAREHOUSE_ORDER_NUMBER_PREFIX", clsDefaultValueVar.EnumReturnValue.DefaultValue)) <> clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ValueOnly) Then
+            If Val(_typWarehouseDefaults.GetValue("USE_WAREHOUSE_ORDER_NUMBER_PREFIX", clsDefaultValueVar.EnumReturnValue.DefaultValue)) <> clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 Return ""
             End If
 
@@ -1639,7 +1651,7 @@ Public Class clsWarehouse
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.False
                     Return dtsData.Tables(0).Rows(0)("OrderNumberPrefix").Trim
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception
@@ -1665,7 +1677,7 @@ Public Class clsWarehouse
                 _typWarehouseDefaults = New clsDefaultValueVar(typConnection, "WAREHOUSE")
             End If
 
-            If Val(_typWarehouseDefaults.GetValue("USE_WAREHOUSE_ORDER_NUMBER_PREFIX", clsDefaultValueVar.EnumReturnValue.DefaultValue)) <> clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ValueOnly) Then
+            If Val(_typWarehouseDefaults.GetValue("USE_WAREHOUSE_ORDER_NUMBER_PREFIX", clsDefaultValueVar.EnumReturnValue.DefaultValue)) <> clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 Return ""
             End If
 
@@ -1682,7 +1694,7 @@ Public Class clsWarehouse
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.False
                     Return dtsData.Tables(0).Rows(0)("OrderNumberPrefix").Trim
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
         Catch ex As Exception

@@ -81,15 +81,15 @@ Public Class clsWarehouseArea
 			' callers see a failed query as "doesn't exist".
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-				Case TrueFalseErrorType.Error_
+				Case TrueFalseErrorType.Error
 					' Error - Get Dataset
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
-				Case TrueFalseErrorType.True_
+				Case TrueFalseErrorType.True
 					' Doesn't Exist.
 					Return False
 
-				Case TrueFalseErrorType.False_
+				Case TrueFalseErrorType.False
 					' Exists
 					Return True
 
@@ -114,14 +114,14 @@ Public Class clsWarehouseArea
 			' whether or not the record exists.
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-				Case TrueFalseErrorType.Error_
+				Case TrueFalseErrorType.Error
 					' Error - Get Dataset
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
 
-				Case TrueFalseErrorType.True_
+				Case TrueFalseErrorType.True
 					' Doesn't Exist.
 
-				Case TrueFalseErrorType.False_
+				Case TrueFalseErrorType.False
 					' Exists
 
 					' Return the values in the fields.
@@ -480,16 +480,16 @@ Public Class clsWarehouseArea
 
 			Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
 
-				Case TrueFalseErrorType.Error_
+				Case TrueFalseErrorType.Error
 					' Error - Get Dataset
 					chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
 					Return False
 
-				Case TrueFalseErrorType.True_
+				Case TrueFalseErrorType.True
 					' Doesn't Exist.
 					Return False
 
-				Case TrueFalseErrorType.False_
+				Case TrueFalseErrorType.False
 					' Exists
 					If dtsDataset.Tables(0).Rows.Count > 1 Then Return False
 

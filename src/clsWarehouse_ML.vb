@@ -150,11 +150,11 @@ Public Class clsWarehouse_ML
          Dim datTEMP As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 
          Select Case typConnection.dbcConnector.DatasetIsEmpty(datTEMP)
-            Case ReturnCode.Failure
+            Case TrueFalseErrorType.Error
                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-            Case ReturnCode.Successful
+            Case TrueFalseErrorType.False
                Return True
-            Case ReturnCode.NoRecordFound
+            Case TrueFalseErrorType.True
                Return False
          End Select
       Catch ex As Exception

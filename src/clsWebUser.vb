@@ -12,7 +12,7 @@ Public Class clsWebUser
 
 		Try
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.Other
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(
 					 System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Exit Try
@@ -324,7 +324,7 @@ Public Class clsWebUser
 			sSQL = GetSQL_WebUser(typConnection, sSearchClause)
 			dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.Other
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(
 					 System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 					Exit Try
@@ -394,7 +394,7 @@ Public Class clsWebUser
 			sSQL = GetSQL_WebUser(typConnection, sCondition)
 			dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.Other
+				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(
 					 System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 				Case DBConnector.TrueFalseErrorType.False
@@ -425,15 +425,15 @@ Public Class clsWebUser
 
 			' Where Clause	
 			Select Case eSearch
-				Case AdvancedTextBox.eSearchField.SearchField_ID
+				Case AdvancedTextBox.eSearchField.ID
 					sSQL &= " WHERE [WebUser].[ID] = " & lID
 				Case Else
 					sSQL &= " WHERE "
 
 					Select Case eSearch
-						Case AdvancedTextBox.eSearchField.SearchField_Code
+						Case AdvancedTextBox.eSearchField.Code
 							sSQL &= " [UserName] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-						Case AdvancedTextBox.eSearchField.SearchField_Description
+						Case AdvancedTextBox.eSearchField.Description
 							Return False
 
 					End Select
@@ -444,7 +444,7 @@ Public Class clsWebUser
 
 			' Ensure the dataset is not empty
 			Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dsList)
-				Case DBConnector.TrueFalseErrorType.Other
+				Case DBConnector.TrueFalseErrorType.Error
 					chlHandler.Err_Handler(
 					 System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
 

@@ -25,10 +25,10 @@ Public Class clsWebUserPasswordRequest
             ' DatasetIsEmpty answers False_ when there are rows. Case Else, the empty case,
             ' returns the empty list without reporting anything.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.Error_
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                         typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case DBConnector.TrueFalseErrorType.False_
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the first table is read. ID, WebUserID and RequestID must be non-null.
                     ' A DBNull there throws, and rows added before that row stay in the returned
                     ' list.

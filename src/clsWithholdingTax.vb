@@ -354,7 +354,7 @@ Public Class clsWithholdingTax
                             decTotalPaymentAmount = drw.Rows(0).Item("PaymentAmount")
                         End If
                         drw = Nothing
-                    Case DBConnector.TrueFalseErrorType.Null
+                    Case DBConnector.TrueFalseErrorType.True
                         'Do Nothing
                     Case DBConnector.TrueFalseErrorType.[Error]
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
@@ -411,7 +411,7 @@ Public Class clsWithholdingTax
 
             Dim iRow As Integer = grdGrid.CurrentRowIndex
             Dim decWTTaxAmount As Decimal = 0
-            Dim decPaymentAmount As Decimal = gcmlFunction.GetValue(txtPaymentAmount.Text, CTRUE_FALSE.True)
+            Dim decPaymentAmount As Decimal = gcmlFunction.GetValue(txtPaymentAmount.Text, True)
             ' A row with no tax code yet has rate 0 here, so any amount typed gives 0.
             Dim decTaxRate As Decimal = Val(grdGrid.Item(iRow, grdGrid.ColIndex("TaxRate")).ToString)
 
@@ -434,7 +434,7 @@ Public Class clsWithholdingTax
             If grdGrid.CurrentRowIndex < 0 Then Exit Sub
 
             Dim iRow As Integer = grdGrid.CurrentRowIndex
-            Dim decWTTaxAmount As Decimal = gcmlFunction.GetValue(txtWTTax.Text, CTRUE_FALSE.True)
+            Dim decWTTaxAmount As Decimal = gcmlFunction.GetValue(txtWTTax.Text, True)
             Dim decPaymentAmount As Decimal = 0
             Dim decTaxRate As Decimal = Val(grdGrid.Item(iRow, grdGrid.ColIndex("TaxRate")).ToString)
 
@@ -714,7 +714,7 @@ Public Class clsWithholdingTax
             End With
 
             ' Example: 1,000.00 at NumField1 2.5 gives 25.00 before RoundNumber is applied.
-            AddRowToGrid = gcmlFunction.RoundNumber(decPaymentAmount * tcParam.NumField1 / 100, CTRUE_FALSE.True)
+            AddRowToGrid = gcmlFunction.RoundNumber(decPaymentAmount * tcParam.NumField1 / 100, True)
 
             ' A zero result (zero rate or zero payment) adds no row, so a return of 0 means
             ' nothing was added.

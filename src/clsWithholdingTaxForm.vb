@@ -367,7 +367,7 @@ Public Class clsWithholdingTaxForm
                 .WithholderAddress = typCompanyInfo.PostalAddress
                 .WithholderTaxID = typCompanyInfo.ABN
 
-                typParam = clsParamVar.GetClass(typConnection, "WTAX_PNDTYPE", ReturnTypes.kclsParam, typWithholdingTaxForm.PNDTypeID, False)
+                typParam = clsParamVar.GetClass(typConnection, "WTAX_PNDTYPE", ReturnTypes.ID, typWithholdingTaxForm.PNDTypeID, False)
                 ' Only a NumField1 of 3 prints the payee as an individual. This same parameter
                 ' also supplies PNDForm below, so typParam must not be reassigned before then.
                 If typParam.NumField1 = 3 Then
@@ -406,7 +406,7 @@ Public Class clsWithholdingTaxForm
 
                 .PNDForm = CType(typParam.NumField2, ePNDForm)
 
-                .PayerType = CType(clsParamVar.GetClass(typConnection, "WTAX_PAYERTYPE", ReturnTypes.kclsParam, typWithholdingTaxForm.PayerTypeID, False).NumField1, eWTPayerType)
+                .PayerType = CType(clsParamVar.GetClass(typConnection, "WTAX_PAYERTYPE", ReturnTypes.ID, typWithholdingTaxForm.PayerTypeID, False).NumField1, eWTPayerType)
 
                 .WTLines = clsWithholdingTax.GetWithholdingTax(typWithholdingTaxForm.RefID, typWithholdingTaxForm.RefType, typConnection)
                 ' The totals use the same RefID and RefType as the lines above, so the printed

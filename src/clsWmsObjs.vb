@@ -14,7 +14,7 @@ Public Class clsProdWHPickFace
     ''' <param name="iRow">Optional parameter (default = 0). The row from which data must be read</param>
     ''' <returns>cls_WMS_ProdWHPickFace structure filled with data.</returns>
     Public Shared Function Populate_WMS_ProdWHPickFace(ByVal dtsDataset As DataSet,
-                                             ByVal typConnection As ICS.clsConnectionVars,
+                                             ByVal typConnection As clsConnectionVars,
                                              Optional ByVal iRow As Integer = 0) As cls_WMS_ProdWHPickFace
 
         ' Never returns Nothing. An empty dataset returns the defaults silently, and an error
@@ -23,9 +23,9 @@ Public Class clsProdWHPickFace
         Dim dtrRow As DataRow
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case DBConnector.TrueFalseErrorType.TRUE
+                Case DBConnector.TrueFalseErrorType.True
 
-                Case DBConnector.TrueFalseErrorType.FALSE
+                Case DBConnector.TrueFalseErrorType.False
                     ' An iRow beyond the rows throws into the Catch, so the caller gets the
                     ' defaults with ID 0.
                     dtrRow = dtsDataset.Tables(0).Rows(iRow)
@@ -60,7 +60,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <returns>TRUE if succeded, FALSE otherwise</returns>
     Public Shared Function UpdateWMS_ProdWHPickFace(ByVal typWMS_ProdWHPickFace As cls_WMS_ProdWHPickFace,
-                                              ByVal typConnection As ICS.clsConnectionVars) As Boolean
+                                              ByVal typConnection As clsConnectionVars) As Boolean
         ' Runs the update in its own transaction. The statement sets LastUpdated to server time
         ' and may replace LastUserID with the session user. The connector's stored error is not
         ' cleared after reporting.
@@ -97,7 +97,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <returns>TRUE if succeded, FALSE otherwise</returns>
     Public Shared Function InsertWMS_ProdWHPickFace(ByVal typWMS_ProdWHPickFace As cls_WMS_ProdWHPickFace,
-                                              ByVal typConnection As ICS.clsConnectionVars) As Boolean
+                                              ByVal typConnection As clsConnectionVars) As Boolean
         Dim blnOK As Boolean = False
         Dim strSQL As String = ""
 
@@ -136,7 +136,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <returns>TRUE if succeded, FALSE otherwise</returns>
     Public Shared Function SaveProdWHPickFace(ByVal typWMS_ProdWHPickFace As cls_WMS_ProdWHPickFace,
-                                              ByVal typConnection As ICS.clsConnectionVars) As Boolean
+                                              ByVal typConnection As clsConnectionVars) As Boolean
         ' With ID 0 it first looks up an existing record for the same ProductWarehouseID and, if
         ' one is found, takes its ID. The call then updates that row instead of inserting a second
         ' one. For example, ID 0 with ProductWarehouseID 12, where row 5 already holds warehouse
@@ -196,7 +196,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typWMS_ProdWHPickFace">cls_WMS_ProdWHPickFace structure containing data to be inserted in the table</param>
     ''' <param name="typConnection">Database connection and other user information</param>
     Public Shared Function GetSQL_Insert_WMS_ProdWHPickFace(ByVal typWMS_ProdWHPickFace As cls_WMS_ProdWHPickFace,
-                                              ByVal typConnection As ICS.clsConnectionVars) As String
+                                              ByVal typConnection As clsConnectionVars) As String
         ' On failure this returns a call to LogCriticalError naming this method instead of an
         ' empty string, so a caller executing the result runs that procedure. The same holds for
         ' every statement builder in this class.
@@ -244,7 +244,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typWMS_ProdWHPickFace">cls_WMS_ProdWHPickFace structure containing data to be updated in the table</param>
     ''' <param name="typConnection">Database connection and other user information</param>
     Public Shared Function GetSQL_Update_WMS_ProdWHPickFace(ByVal typWMS_ProdWHPickFace As cls_WMS_ProdWHPickFace,
-                                              ByVal typConnection As ICS.clsConnectionVars) As String
+                                              ByVal typConnection As clsConnectionVars) As String
         Dim strReturn As String = ""
 
         Try
@@ -285,7 +285,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typWMS_ProdWHPickFace">cls_WMS_ProdWHPickFace structure containing data relating to the table to be deleted</param>
     ''' <param name="typConnection">Database connection and other user information</param>
     Public Shared Function GetSQL_Delete_WMS_ProdWHPickFace(ByVal typWMS_ProdWHPickFace As cls_WMS_ProdWHPickFace,
-                                              ByVal typConnection As ICS.clsConnectionVars) As String
+                                              ByVal typConnection As clsConnectionVars) As String
         Dim strReturn As String = ""
 
         Try
@@ -307,7 +307,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <param name="sCondition">SQL string containing (optional) filter/ordering condition</param>
     ''' <returns>SQL string</returns>
-    Public Shared Function GetSQL_WMS_ProdWHPickFace(ByVal typConnection As ICS.clsConnectionVars,
+    Public Shared Function GetSQL_WMS_ProdWHPickFace(ByVal typConnection As clsConnectionVars,
                                             Optional ByVal sCondition As String = "") As String
         ' sCondition is appended verbatim after the FROM clause, which ends with a space, so it
         ' needs its own WHERE or ORDER BY keyword. An empty condition selects every row.
@@ -341,7 +341,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <returns>cls_WMS_ProdWHPickFace structure filled with data</returns>
     Public Shared Function GetWMS_ProdWHPickFace(ByVal lProdWHPickFaceID As Long,
-                                              ByVal typConnection As ICS.clsConnectionVars) As cls_WMS_ProdWHPickFace
+                                              ByVal typConnection As clsConnectionVars) As cls_WMS_ProdWHPickFace
 
         ' Passing the ID as a String would select the search-clause overload instead, so the
         ' argument must be numeric.
@@ -362,7 +362,7 @@ Public Class clsProdWHPickFace
     ''' <param name="typConnection">Database connection and other user information</param>
     ''' <returns>cls_WMS_ProdWHPickFace structure filled with data</returns>
     Public Shared Function GetWMS_ProdWHPickFace(ByVal sSearchClause As String,
-                                              ByVal typConnection As ICS.clsConnectionVars) As cls_WMS_ProdWHPickFace
+                                              ByVal typConnection As clsConnectionVars) As cls_WMS_ProdWHPickFace
 
         ' Only the first row of the result is used. The linked product warehouse is loaded only
         ' for a positive ProductWarehouseID. Otherwise _ProductWarehouse stays the empty instance
@@ -397,7 +397,7 @@ Public Class cls_WMS_ProdWHPickFace
     Public MaxQuantity As Double
     Public LastUpdated As Date
     Public LastUserID As Long
-    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.YES
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 
 
     Public _ProductWarehouse As cls_WMS_ProdWH = New cls_WMS_ProdWH

@@ -25,11 +25,11 @@ Public Class clsWorkCentre
             ' On error or an empty dataset, the method returns a new, unpopulated object rather
             ' than Nothing. Only the error case is reported.
             Select Case dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name _
                         , dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Function
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Exit Function
             End Select
             With dtsDataset.Tables(0).Rows(lRow)
@@ -590,10 +590,10 @@ Public Class clsWorkCentre
             Dim typMFG_WorkCentre As cls_MFG_WorkCentre
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name _
                         , typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     ' Rows are read in dataset order, so the list follows any ORDER BY given in
                     ' sSearchClause.
                     For iRow As Integer = 0 To dtsData.Tables(0).Rows.Count - 1
@@ -602,7 +602,7 @@ Public Class clsWorkCentre
                         GetMFG_AllWorkCentres.Add(typMFG_WorkCentre)
                     Next
                 ' No rows: the empty list is returned as is.
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -629,12 +629,12 @@ Public Class clsWorkCentre
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name _
                         , typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.FalseValue
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -719,12 +719,12 @@ Public Class clsWorkCentre
             Dim dtsData As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsData)
                 ' Lookup errors are reported and then treated the same as no match.
-                Case TrueFalseErrorType.ErrorOccured
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case TrueFalseErrorType.TrueValue
+                Case TrueFalseErrorType.True
                     Return False ' No records Found
-                Case TrueFalseErrorType.FalseValue 'Exists
+                Case TrueFalseErrorType.False 'Exists
                     ' A second row means the code is not unique among active centres. False is
                     ' returned and lID, sCode and sDescription are left as passed in.
                     If dtsData.Tables(0).Rows.Count > 1 Then Return False ' multiple records returned - not specific enough so return false

@@ -16,8 +16,8 @@ Public Class clsWorkCentreBins
 
         Try
             nDatasetIsEmpty = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If nDatasetIsEmpty <> DBConnector.TrueFalseErrorType.xError Then
-                If nDatasetIsEmpty = DBConnector.TrueFalseErrorType.Ok Then
+            If nDatasetIsEmpty <> DBConnector.TrueFalseErrorType.Error Then
+                If nDatasetIsEmpty = DBConnector.TrueFalseErrorType.False Then
 
                     drwRow = dtsDataset.Tables(0).Rows(lRow)
 
@@ -46,7 +46,7 @@ Public Class clsWorkCentreBins
 
                     dtsDataset2 = typConnection.dbcConnector.GetDataSet(sSQL)
 
-                    If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset2) = DBConnector.TrueFalseErrorType.Ok Then
+                    If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset2) = DBConnector.TrueFalseErrorType.False Then
                         typMFG_WorkCentreBins._WorkCentreCode = dtsDataset2.Tables(0).Rows(0).Item(0)
                         typMFG_WorkCentreBins._WarehouseCode = dtsDataset2.Tables(0).Rows(0).Item(1)
                         typMFG_WorkCentreBins._BinLocationFromCode = dtsDataset2.Tables(0).Rows(0).Item(2)

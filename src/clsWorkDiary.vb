@@ -33,7 +33,7 @@ Public Class clsWorkDiary
             ' An empty result returns a new, unfilled cls_TMS_WorkDiary, not Nothing. A query
             ' error is reported and also returns it.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Value_Is_False
+                Case TrueFalseErrorType.False
                     ' An lRow past the last row throws, is caught below and returns the object
                     ' filled up to that point.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -68,7 +68,7 @@ Public Class clsWorkDiary
                         typTMS_WorkDiary._OrigTimeZoneID = typTMS_WorkDiary.TimeZoneID
                     End With
 
-                Case TrueFalseErrorType.Error_Has_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException,
                                                          MsgBoxStyle.Critical)
@@ -223,7 +223,7 @@ Public Class clsWorkDiary
         Dim lTMS_WorkDiaryID As Long
         Dim typWorkDiary As cls_TMS_WorkDiary
         Dim dtvWorkDiaryLines As DataView
-        Dim eScheme As clsFatigueProcessor.eFatigueScheme
+        Dim eScheme As eFatigueScheme
 
         Dim typFatigueProcessor As clsFatigueProcessor = Nothing
 
@@ -242,14 +242,14 @@ Public Class clsWorkDiary
             ' With no later diaries the sub returns here, so ValidateFutureTripPlans below is only
             ' reached when at least one later diary exists.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsFuture)
-                Case TrueFalseErrorType.Value_Is_True
+                Case TrueFalseErrorType.True
                     Return
-                Case TrueFalseErrorType.Error_Has_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException,
                                                          MsgBoxStyle.Critical)
                     Return
-                Case TrueFalseErrorType.Value_Is_False
+                Case TrueFalseErrorType.False
             End Select
 
             'Loop for each of the found trip plans
@@ -284,9 +284,9 @@ Public Class clsWorkDiary
 
                 ' Any BFMFlag value other than BFM is validated under the standard scheme.
                 If typWorkDiary.BFMFlag = clsTMS_WorkDiary.eSchemeFlag.BFM Then
-                    eScheme = clsFatigueProcessor.eFatigueScheme.BFM
+                    eScheme = eFatigueScheme.BFM
                 Else
-                    eScheme = clsFatigueProcessor.eFatigueScheme.STD
+                    eScheme = eFatigueScheme.STD
                 End If
 
                 'Do the Validation.
@@ -361,7 +361,7 @@ Public Class clsWorkDiary
 
                     sSQL &= "UPDATE TMS_WorkDiaryLine SET "
                     'With ManageParameters Return Values Changes, moved to CodeID
-                    sSQL &= "  ReasonID =" & Val(clsFatigueReasonVar.GetValue(typValResult.BreachReason, typConnection, ManageParameters.ReturnTypes.CodeID))
+                    sSQL &= "  ReasonID =" & Val(clsFatigueReasonVar.GetValue(typValResult.BreachReason, typConnection, ManageParameters.ReturnTypes.ID))
                     sSQL &= ", RuleID = " & typValResult.RuleID
                     ' An industry breach sets BreachFlag and any other breach sets CompBreachFlag.
                     ' The diary header below sets exactly one of the two and clears the other.
@@ -397,7 +397,7 @@ Public Class clsWorkDiary
 
                         sSQL &= "UPDATE TMS_TripPlanActLine SET "
                         'With ManageParameters Return Values Changes, moved to CodeID
-                        sSQL &= "  ReasonID =" & Val(clsFatigueReasonVar.GetValue(typValResult.BreachReason, typConnection, ManageParameters.ReturnTypes.CodeID))
+                        sSQL &= "  ReasonID =" & Val(clsFatigueReasonVar.GetValue(typValResult.BreachReason, typConnection, ManageParameters.ReturnTypes.ID))
                         sSQL &= ", RuleID = " & typValResult.RuleID
                         If CBool(typValResult.IsIndustryBreach) Then
                             sSQL &= ", CompliesFlag = " & 0
@@ -522,14 +522,14 @@ Public Class clsWorkDiary
             dtsExists = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsExists)
-                Case TrueFalseErrorType.Value_Is_True
+                Case TrueFalseErrorType.True
                     Return False
-                Case TrueFalseErrorType.Error_Has_Occured
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                          typConnection.dbcConnector.GetErrorException,
                                                          MsgBoxStyle.Critical)
                     Return True
-                Case TrueFalseErrorType.Value_Is_False
+                Case TrueFalseErrorType.False
                     Return True
             End Select
         Catch ex As Exception

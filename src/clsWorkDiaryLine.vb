@@ -742,7 +742,7 @@ Public Class clsWorkDiaryLine
 
     Public Shared Function GetWorkDiaryLines(ByVal lWorkDiaryID As Long, ByVal dteDiaryDate As Date, typConnection As clsConnectionVars) As DataView
         Dim sSQL As String = ""
-        Dim typGridInfo As clsGridInfo
+        Dim typGridInfo As cls_SQLStatements
         Dim dvWorkDiaryLines As New DataView
         Dim dteRecordDate As Date
         Dim drwDiaryLine As DataRow

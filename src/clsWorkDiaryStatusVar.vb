@@ -45,7 +45,7 @@ Public Class clsWorkDiaryStatusVar
 	''' <param name="typConnection">The connection settings used to Get the Value.</param>
 	''' -----------------------------------------------------------------------------
 	Public Overloads Shared Function GetValue(eStatus As eWorkDiaryStatus, typConnection As clsConnectionVars, _
-	 Optional eField As ReturnTypes = ReturnTypes.ReturnSIFCode) As String
+	 Optional eField As ReturnTypes = ReturnTypes.Code) As String
 
 		Dim sValue As String = ""
 

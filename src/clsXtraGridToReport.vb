@@ -70,18 +70,18 @@ Public Class clsXtraGridToReport
         Grid_Param = New clsDefaultValueVar(typConnection, "XTRAGRID_PRINTING_OPTION")
 
 
-        GridTitleFontName = clsParamVar.GetValue(typConnection, "FONT", ReturnTypes.IDPARAM, Grid_Param.GetValue_DefaultValue("GRID_TITLE_FONTNAME"), ReturnTypes.STRINGVALUEIDPARAM, False, False)
+        GridTitleFontName = clsParamVar.GetValue(typConnection, "FONT", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("GRID_TITLE_FONTNAME"), ReturnTypes.ID, False, False)
         GridTitleFontSize = Grid_Param.GetValue_DefaultValue("GRID_TITLE_FONTSIZE")
-        GridTitleFontStyle = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.IDPARAM, Grid_Param.GetValue_DefaultValue("GRID_TITLE_FONTSTYLE"), ReturnTypes.STRINGVALUEIDPARAM, False, False)
+        GridTitleFontStyle = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("GRID_TITLE_FONTSTYLE"), ReturnTypes.ID, False, False)
 
-        TableHeaderFontName = clsParamVar.GetValue(typConnection, "FONT", ReturnTypes.IDPARAM, Grid_Param.GetValue_DefaultValue("TABLE_HEADER_FONTNAME"), ReturnTypes.STRINGVALUEIDPARAM, False, False)
+        TableHeaderFontName = clsParamVar.GetValue(typConnection, "FONT", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("TABLE_HEADER_FONTNAME"), ReturnTypes.ID, False, False)
         TableHeaderFontSize = Grid_Param.GetValue_DefaultValue("TABLE_HEADER_FONTSIZE")
-        TableHeaderFontStyle = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.IDPARAM, Grid_Param.GetValue_DefaultValue("TABLE_HEADER_FONTSTYLE"), ReturnTypes.STRINGVALUEIDPARAM, False, False)
+        TableHeaderFontStyle = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("TABLE_HEADER_FONTSTYLE"), ReturnTypes.ID, False, False)
 
 
-        ContentFontName = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.IDPARAM, Grid_Param.GetValue_DefaultValue("CONTENT_FONTSTYLE"), ReturnTypes.STRINGVALUEIDPARAM, False, False)
+        ContentFontName = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("CONTENT_FONTSTYLE"), ReturnTypes.ID, False, False)
         ContentFontSize = Grid_Param.GetValue_DefaultValue("CONTENT_FONTSIZE")
-        ContentFontStyle = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.IDPARAM, Grid_Param.GetValue_DefaultValue("CONTENT_FONTSTYLE"), ReturnTypes.STRINGVALUEIDPARAM, False, False)
+        ContentFontStyle = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("CONTENT_FONTSTYLE"), ReturnTypes.ID, False, False)
 
         ' A zero size from settings falls back to these defaults, because a Font cannot be built
         ' with size 0.

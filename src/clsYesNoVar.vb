@@ -14,7 +14,7 @@ Public Class clsYesNoVar
     End Try
   End Sub
 
-  Public Shared Function GetValue(ByVal typConnection As clsConnectionVars, ByVal eStatus As DBConnector.YesNoType, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.c_ID) As String
+  Public Shared Function GetValue(ByVal typConnection As clsConnectionVars, ByVal eStatus As DBConnector.YesNoType, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
     Dim RV As String = ""
     Try
       If _dtvView Is Nothing Then LoadData(typConnection)
@@ -49,7 +49,7 @@ Public Class clsYesNoVar
   ''' </summary>
   Public Shared Function Yes(ByVal typConnection As clsConnectionVars) As Long
     Try
-      Return CLng(Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.c_ID)))
+      Return CLng(Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)))
     Catch ex As Exception
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
     End Try
@@ -61,7 +61,7 @@ Public Class clsYesNoVar
   ''' </summary>
   Public Shared Function No(ByVal typConnection As clsConnectionVars) As Long
     Try
-      Return CLng(Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.No, ManageParameters.ReturnTypes.c_ID)))
+      Return CLng(Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.No, ManageParameters.ReturnTypes.ID)))
     Catch ex As Exception
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
     End Try

@@ -79,53 +79,53 @@ Public Class cls_IndicatorType
 End Class
 
 
-<lantaviaSync.cls_Sync.Table("FMS_Account", IsSync:=True, SyncType:="lantaviaSync.cls_Sync")>
+<icsSync.cls_Sync.Table("FMS_Account", IsSync:=True, SyncType:="lantaviaSync.cls_Sync")>
 Public Class cls_FMS_Account
-    Inherits lantaviaSync.cls_Sync
+    Inherits icsSync.cls_Sync
 
     ''' <summary>
     ''' Fields marked Sync:=False, including the underscore flags below, are kept out of
     ''' synchronisation.
     ''' </summary>
-    <lantaviaSync.cls_Sync.Field(Sync:=False)>
+    <icsSync.cls_Sync.Field(Sync:=False)>
     Public ID As Long
-    <lantaviaSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.ACCOUNT_CLASSIFICATION")>
+    <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.ACCOUNT_CLASSIFICATION")>
     Public ClassificationID As Long
-    <lantaviaSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.GL_ACCOUNT_TYPE")>
+    <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.GL_ACCOUNT_TYPE")>
     Public AccountTypeID As Long
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public IsDetailAccount As DBConnector.YesNoType = DBConnector.YesNoType.No
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public AccountNo As String = ""
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public AccountName As String = ""
     ''' <summary>
     ''' ParentID points at another row of this same FMS_Account table, so accounts form a tree.
     ''' It is marked for GUID lookup against FMS_Account, so the parent row is the dependency to
     ''' resolve first.
     ''' </summary>
-    <lantaviaSync.cls_Sync.Field(Sync:=True, DependantClass:="DBStructure.cls_FMS_Account", GUIDLookup:=True, GUIDLookupTable:="FMS_Account")>
+    <icsSync.cls_Sync.Field(Sync:=True, DependantClass:="DBStructure.cls_FMS_Account", GUIDLookup:=True, GUIDLookupTable:="FMS_Account")>
     Public ParentID As Long
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public Position As Integer
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public LastUpdated As Date
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public Level As Integer
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public ParentCompanyID As Long
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public RequiresApproval As DBConnector.YesNoType = DBConnector.YesNoType.No
-    <lantaviaSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.DEBIT_CREDIT")>
+    <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.DEBIT_CREDIT")>
     Public DebitCreditID As Long
-    <lantaviaSync.cls_Sync.Field(Sync:=False)>
+    <icsSync.cls_Sync.Field(Sync:=False)>
     Public _IsNew As Boolean
-    <lantaviaSync.cls_Sync.Field(Sync:=False)>
+    <icsSync.cls_Sync.Field(Sync:=False)>
     Public _IsDeleted As Boolean
-    <lantaviaSync.cls_Sync.Field(Sync:=False)>
+    <icsSync.cls_Sync.Field(Sync:=False)>
     Public _OrigIsDetailAccount As DBConnector.YesNoType = DBConnector.YesNoType.No
-    <lantaviaSync.cls_Sync.Field(Sync:=False)>
+    <icsSync.cls_Sync.Field(Sync:=False)>
     Public _OrigRequiresApproval As DBConnector.YesNoType = DBConnector.YesNoType.No
 End Class

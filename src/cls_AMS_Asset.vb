@@ -25,7 +25,7 @@ Public Class cls_AMS_Asset
     ''' <summary>
     ''' Tax settings are separate from book unless this is set to Yes.
     ''' </summary>
-    Public TaxSameAsBook As YesNoType = YesNoType.Y_NO
+    Public TaxSameAsBook As DBConnector.YesNoType = DBConnector.YesNoType.No
     Public TaxDeprMethodID As Long
     Public TaxDeprRate As Double
     Public TaxDeprStartDate As DateTime

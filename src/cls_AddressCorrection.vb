@@ -17,7 +17,7 @@ Public Class cls_AddressCorrection
     Public StateIDFix As Int64 = 0
     Public CountryIDFix As Int64 = 0
     Public LastUpdated As Date
-    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.YES
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     Public _StateFixCode As String = ""
     Public _StateFixDescription As String = ""
     Public _CountryFixCode As String = ""

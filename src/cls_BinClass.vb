@@ -23,10 +23,10 @@ Public Class clsBinClass
 
         Try
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, _
                                 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.Is_Exist
+                Case TrueFalseErrorType.False
                     ' lRow picks one row out of the first table; any other rows are ignored.
                     With dtsDataset.Tables(0).Rows(CInt(lRow))
                         typWMS_BinClass.ID = .Item("ID")
@@ -313,15 +313,15 @@ Public Class clsBinClass
 
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(SQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccurred
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, _
                                 typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     ' A failed lookup is reported as a duplicate, so a caller that blocks
                     ' saving on True also blocks it whenever the check itself cannot run.
                     Return True
-                Case TrueFalseErrorType.Is_Exist
+                Case TrueFalseErrorType.False
                     Return True
-                Case TrueFalseErrorType.Not_Exist
+                Case TrueFalseErrorType.True
                     Return False
             End Select
         Catch ex As Exception
@@ -415,14 +415,14 @@ Public Class clsBinClass
 
             Dim dtsDataset As DataSet = chlHandler.DatabaseObject.GetDataSet(sSQL)
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.ErrorOccurred
+                Case TrueFalseErrorType.Error
                     chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case TrueFalseErrorType.Not_Exist
+                Case TrueFalseErrorType.True
                     Return False
 
-                Case TrueFalseErrorType.Is_Exist
+                Case TrueFalseErrorType.False
                     ' More than one row matching the code or description is ambiguous, so
                     ' nothing is returned through the ByRef arguments.
                     If dtsDataset.Tables(0).Rows.Count > 1 Then Return False

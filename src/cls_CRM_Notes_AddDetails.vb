@@ -4,7 +4,7 @@
 Public Class cls_CRM_Notes_AddDetails
     Public NotesType As CRM_NotesType
     Public TypeReferenceID As Long
-    Public DocReferenceType As ICS_EnumsV03.ReferenceType
+    Public DocReferenceType As ReferenceType
     Public DocReferenceID As Long
     Public Contact As String
 End Class

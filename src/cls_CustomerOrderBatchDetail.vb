@@ -32,8 +32,8 @@ Public Class cls_CustomerOrderBatchDetail
     Public ChargingUOMID As Long
 
     Public QtyPicked As Double = 0
-    Public PickedFlag As YesNoType = YesNoType.iNo
-    Public ScannedFlag As YesNoType = YesNoType.iNo
+    Public PickedFlag As YesNoType = YesNoType.No
+    Public ScannedFlag As YesNoType = YesNoType.No
     Public SOHQtyAllocated As Decimal
 
     Public _BinLocationID As Long

@@ -2,7 +2,7 @@ Imports PdfSharp
 Imports CommonLibrary
 Imports LANTAVIA_Security
 Imports DBConnector
-Imports lantaviaSync
+Imports icsSync
 Imports DevExpress.DataAccess.Sql
 Imports DevExpress.XtraReports.UI
 Imports LANTAVIAInterfaces
@@ -40,9 +40,9 @@ Public Class cls_DWZ_Form
   Public DataSourceName As String = "" 'The saved query name for other data source types (not for DWZ data sources)
   <cls_Sync.Field(Sync:=True)>
   Public IsModified As YesNoType = YesNoType.No 'When a field added/removed - Default to No if allowing DWZ Forms to utilize either DWZ Builder or DWZ Reports
-  <cls_Sync.Field(Sync:=True, DependantClass:="LANTAVIA_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")>
+  <cls_Sync.Field(Sync:=True, DependantClass:="ICS_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")>
   Public CreatedByID As Long
-  <cls_Sync.Field(Sync:=True, DependantClass:="LANTAVIA_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")>
+  <cls_Sync.Field(Sync:=True, DependantClass:="ICS_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")>
   Public UpdatedByID As Long
   <cls_Sync.Field(Sync:=True)>
   Public DateCreated As Date
@@ -105,7 +105,7 @@ Public Class cls_DWZ_Form
   <cls_Sync.Field(Sync:=False)>
   Public _eDataSourceType As enumDWZInputDataSourceType = enumDWZInputDataSourceType.Unknown
   <cls_Sync.Field(Sync:=False)>
-  Public _eReportItem As enumLANTAVIAFormsReportItem = enumLANTAVIAFormsReportItem.Unknown
+  Public _eReportItem As enumICSFormsReportItem = enumICSFormsReportItem.Unknown
 
   ''' <summary>
   ''' True when any schedule property differs from the baseline. Differences only in _typConnection
@@ -159,7 +159,7 @@ Public Class cls_DWZ_Form
     Try
       Select Case _eDataSourceType
         Case enumDWZInputDataSourceType.DWZBuilder
-          strReturnAnswer = _DWZBuilder.GenerateSelect(False, bIncludeOrderBy, CInt(lTopRows), bIncludeNaturalDisplayOrder, False)
+          strReturnAnswer = _DWZBuilder.SQLString(False, bIncludeOrderBy, CInt(lTopRows), bIncludeNaturalDisplayOrder, False)
         Case enumDWZInputDataSourceType.DWZReport
           strReturnAnswer = _DWZReport.GenerateSelect(bIncludeNaturalDisplayOrder, lTopRows, False)
         Case enumDWZInputDataSourceType.SQLView, enumDWZInputDataSourceType.DevExpressQueryBuilder

@@ -35,7 +35,7 @@ Public Class cls_DWZ_Report
     <cls_Sync.Field(Sync:=True, DependantClass:="Param.ICS_FORMS_TYPE")>
     Public TypeID As Long
     <cls_Sync.Field(Sync:=True)>
-    Public IsModified As YesNoType = YesNoType.NO
+    Public IsModified As YesNoType = YesNoType.No
     <cls_Sync.Field(Sync:=True)>
     Public LastUpdated As Date ' date of the last modification or creation.
     <cls_Sync.Field(Sync:=True, DependantClass:="ICS_Security.cls_User", GUIDLookup:=True,
@@ -47,16 +47,16 @@ Public Class cls_DWZ_Report
                     GUIDLookupTable:="User")>
     Public CreatedByID As Long
     <cls_Sync.Field(Sync:=True)>
-    Public ExportXLSX As YesNoType = YesNoType.NO
+    Public ExportXLSX As YesNoType = YesNoType.No
 
     <cls_Sync.Field(Sync:=True)>
-    Public ExportPDF As YesNoType = YesNoType.NO
+    Public ExportPDF As YesNoType = YesNoType.No
 
     <cls_Sync.Field(Sync:=True)>
-    Public ExportHTML As YesNoType = YesNoType.NO
+    Public ExportHTML As YesNoType = YesNoType.No
 
     <cls_Sync.Field(Sync:=True)>
-    Public ExportTXT As YesNoType = YesNoType.NO
+    Public ExportTXT As YesNoType = YesNoType.No
 
     <cls_Sync.Field(Sync:=False)>
     Private _ExportFilePath As String
@@ -70,17 +70,17 @@ Public Class cls_DWZ_Report
     Public ExportFileExtension As String = "csv"
 
     <cls_Sync.Field(Sync:=True)>
-    Public ExportTXTFileIncludesHeaders As YesNoType = YesNoType.YES
+    Public ExportTXTFileIncludesHeaders As YesNoType = YesNoType.Yes
 
     <cls_Sync.Field(Sync:=True)>
-    Public Active As YesNoType = YesNoType.YES
+    Public Active As YesNoType = YesNoType.Yes
 
     <cls_Sync.Field(Sync:=True)>
-    Public AutoRowHeight As YesNoType = YesNoType.YES
+    Public AutoRowHeight As YesNoType = YesNoType.Yes
     <cls_Sync.Field(Sync:=True)>
-    Public FitColumnsToWindow As YesNoType = YesNoType.YES
+    Public FitColumnsToWindow As YesNoType = YesNoType.Yes
     <cls_Sync.Field(Sync:=True)>
-    Public ShowGroupFooters As YesNoType = YesNoType.YES
+    Public ShowGroupFooters As YesNoType = YesNoType.Yes
 
     <cls_Sync.Field(Sync:=False)>
     Public ReportCriteria As New List(Of cls_DWZ_Report_Criteria)
@@ -116,7 +116,7 @@ Public Class cls_DWZ_Report
     Public Function GetMainCriteria() As cls_DWZ_Report_Criteria
         Try
             For Each criteria In ReportCriteria
-                If criteria.IsMainCriteria = YesNoType.YES Then
+                If criteria.IsMainCriteria = YesNoType.Yes Then
                     GetMainCriteria = criteria
                     Exit For
                 End If
@@ -205,9 +205,9 @@ Public Class cls_DWZ_Report
                 obj.NumberTooltip = rowView.Item("Textfield2").ToString
                 obj.DateTooltip = rowView.Item("Textfield3").ToString
 
-                obj.AppliesToText = (rowView.Item("Flagfield1") = YesNoType.YES)
-                obj.AppliesToNumber = (rowView.Item("Flagfield2") = YesNoType.YES)
-                obj.AppliesToDate = (rowView.Item("Flagfield3") = YesNoType.YES)
+                obj.AppliesToText = (rowView.Item("Flagfield1") = YesNoType.Yes)
+                obj.AppliesToNumber = (rowView.Item("Flagfield2") = YesNoType.Yes)
+                obj.AppliesToDate = (rowView.Item("Flagfield3") = YesNoType.Yes)
 
                 obj.SearchTypeEnum = rowView.Item("Numfield1")
                 _CriteriaSearchType.Add(obj)
@@ -228,7 +228,7 @@ Public Class cls_DWZ_Report
         GenerateSelect = String.Empty
 
         Try
-            GenerateSelect = _DWZBuilder.GenerateSQLSelect(bIncludeWhere, False, lTopRows, bIncludeNaturalDisplayOrder, False)
+            GenerateSelect = _DWZBuilder.SQLString(bIncludeWhere, False, lTopRows, bIncludeNaturalDisplayOrder, False)
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex,
                                                   MsgBoxStyle.Critical)
@@ -416,7 +416,7 @@ Public Class cls_DWZ_Report
             cn.OpenConnection()
             dsData = cn.GetDataSet(sSQL)
 
-            If cn.DatasetIsEmpty(dsData) = TrueFalseErrorType.FALSE Then
+            If cn.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
                 Return dsData.Tables(0).Rows(0)(0)
             End If
 

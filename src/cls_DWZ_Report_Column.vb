@@ -1,5 +1,5 @@
 Imports DBConnector
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' One column's settings for a saved report, linked to it through DWZReportID and synced under

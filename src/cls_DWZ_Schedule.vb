@@ -90,10 +90,10 @@ Public Class cls_DWZ_Schedule
             ' Unknown means the query failed, and it is reported. Any other non-No result means
             ' nothing is due.
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dst_DWZSchedule)
-                Case DBConnector.TrueFalseErrorType.Unknown
+                Case DBConnector.TrueFalseErrorType.Error
                     Call _typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, _typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                     Exit Sub
-                Case DBConnector.TrueFalseErrorType.No
+                Case DBConnector.TrueFalseErrorType.False
                     'continue with rest of processing
                 Case Else 'No Schedule configured to run
                     Exit Sub
@@ -148,7 +148,7 @@ Public Class cls_DWZ_Schedule
                                 dst_NewReport = _typConnection.dbcConnector.GetDataSet(dwzReport.GetSQLStatement(0, 0))
                                 'ict-439 more tables than the main table get added if there is sub-summary columns
                                 Select Case _typConnection.dbcConnector.DatasetIsEmpty(dst_NewReport)
-                                    Case DBConnector.TrueFalseErrorType.No
+                                    Case DBConnector.TrueFalseErrorType.False
                                         'continue with processing
                                     Case Else
                                         LogTask("end")
@@ -279,7 +279,7 @@ Public Class cls_DWZ_Schedule
                 " From TaskSchedule" &
                 " Where ID = " & lTaskScheduleID
             dst_DateLastRun = _typConnection.dbcConnector.GetDataSet(sSQL)
-            If _typConnection.dbcConnector.DatasetIsEmpty(dst_DateLastRun) = DBConnector.TrueFalseErrorType.No Then
+            If _typConnection.dbcConnector.DatasetIsEmpty(dst_DateLastRun) = DBConnector.TrueFalseErrorType.False Then
                 If IsDate(dst_DateLastRun.Tables(0).Rows(0).Item("DateLastRun")) Then
                     dtDateLastRun = dst_DateLastRun.Tables(0).Rows(0).Item("DateLastRun")
                 End If
@@ -319,7 +319,7 @@ Public Class cls_DWZ_Schedule
             End If
 
             sOutputType = typReport._TaskSchedule.GetConfigValue("DATAWIZARDREPORT_OUTPUT_TYPE").Trim
-            enEmailAttachFileType = CInt(_typConnection.prmParameters.GetParamID("EMAIL_ATTACH_FILE_TYPE", ManageParameters.SearchParam_Types.DataWizard_Setting, sOutputType, ManageParameters.SearchParam_SortByTypes.SHORT_DESCRIPTION))
+            enEmailAttachFileType = CInt(_typConnection.prmParameters.GetParamID("EMAIL_ATTACH_FILE_TYPE", ManageParameters.SearchParam_Types.Code, sOutputType, ManageParameters.SearchParam_SortByTypes.ID))
 
             Using dwzCommon = New clsDWZ_Common(_typConnection)
                 'Has filename extension, filename, memory stream

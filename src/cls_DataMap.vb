@@ -3359,7 +3359,7 @@ Public Class cls_DataMap
                     MoveFile(typConnection, sProcessingFolder, sErrorFolder, sSourceFile, sSourceFile)
                     lstError.Add(New clsResult(sJobDescription, False, "Empty Source File:- " & sSourceFile))
 
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
 
                     '   There is a problem with reading the source
                     bFileInOK = False

@@ -22,7 +22,7 @@ Public Class cls_Debtor : Inherits icsSync.cls_Sync
     <icsSync.cls_Sync.Field(Sync:=True, DependantClass:="DBStructure.cls_Address", GUIDLookup:=True, GUIDLookupTable:="Address")> Public OperationalAddressID As Long
     <icsSync.cls_Sync.Field(Sync:=True, DependantClass:="DBStructure.cls_Branch", GUIDLookup:=True, GUIDLookupTable:="Branch")> Public OperationalBranchID As Long
     <icsSync.cls_Sync.Field(Sync:=True)> Public OperationalContactPerson As String = ""
-    <icsSync.cls_Sync.Field(Sync:=True)> Public OperationalSame As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public OperationalSame As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)> Public Notes As String = ""
     ''' <summary>
     ''' PARAM lookups use DependantClass to name the parameter type. For example, TermsID refers to
@@ -31,10 +31,10 @@ Public Class cls_Debtor : Inherits icsSync.cls_Sync
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.TRADING_TERMS")> Public TermsID As Long
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.CREDIT_TYPE")> Public CreditTypeID As Long
     <icsSync.cls_Sync.Field(Sync:=True)> Public CreditLimit As Double
-    <icsSync.cls_Sync.Field(Sync:=True)> Public GroupCreditLimit As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public GroupCreditLimit As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.DEBTOR_ACCOUNT_STATUS")> Public AccountStatusID As Long
     <icsSync.cls_Sync.Field(Sync:=True)> Public CreditorAppicationlOnFile As Integer
-    <icsSync.cls_Sync.Field(Sync:=True)> Public TaxExemptFlag As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public TaxExemptFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)> Public TaxExempt As String = ""
     <icsSync.cls_Sync.Field(Sync:=True)> Public SalesDiscountPercentage As Double
     <icsSync.cls_Sync.Field(Sync:=True)> Public SettlementDiscountPercentage As Double
@@ -54,10 +54,10 @@ Public Class cls_Debtor : Inherits icsSync.cls_Sync
     ''' PrintInvoice and StatementPrint default to YES, while the other YesNoType flags here default
     ''' to NO.
     ''' </summary>
-    <icsSync.cls_Sync.Field(Sync:=True)> Public PrintInvoice As DBConnector.YesNoType = DBConnector.YesNoType.YES
+    <icsSync.cls_Sync.Field(Sync:=True)> Public PrintInvoice As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.INVOICE_METHOD")> Public InvoiceMethodID As Long
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.PAYMENT_DETAIL")> Public PaymentDetailID As Long
-    <icsSync.cls_Sync.Field(Sync:=True)> Public StatementPrint As DBConnector.YesNoType = DBConnector.YesNoType.YES
+    <icsSync.cls_Sync.Field(Sync:=True)> Public StatementPrint As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.SALES_GROUP")> Public SalesGroupID As Long
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.SALESMAN")> Public SalesManID As Long
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.SALES_AREA")> Public SalesAreaID As Long
@@ -76,9 +76,9 @@ Public Class cls_Debtor : Inherits icsSync.cls_Sync
     <icsSync.cls_Sync.Field(Sync:=True)> Public Active As Integer = 1
     <icsSync.cls_Sync.Field(Sync:=True)> Public LastUpdated As Date
     <icsSync.cls_Sync.Field(Sync:=True)> Public CurrentBalance As Double
-    <icsSync.cls_Sync.Field(Sync:=True)> Public InsuranceFlag As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public InsuranceFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)> Public InsuranceChargeType As Long
-    <icsSync.cls_Sync.Field(Sync:=True)> Public ApplyDGRateFlag As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public ApplyDGRateFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)> Public ApplyDGRateChargeType As Long
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.DEBTOR_PRICING_METHOD")> Public DebtorPricingMethod As Long
     <icsSync.cls_Sync.Field(Sync:=True, DependantClass:="DBStructure.cls_FMS_GL_CostCentre", GUIDLookup:=True, GUIDLookupTable:="FMS_GL_CostCentre")> Public CostCentreID As Long
@@ -94,23 +94,23 @@ Public Class cls_Debtor : Inherits icsSync.cls_Sync
     <icsSync.cls_Sync.Field(Sync:=True)> Public DaysEarlyAllowed As Integer
     <icsSync.cls_Sync.Field(Sync:=True)> Public PercUnderAllowed As Decimal
     <icsSync.cls_Sync.Field(Sync:=True)> Public PercOverAllowed As Decimal
-    <icsSync.cls_Sync.Field(Sync:=True)> Public CN_Line_CubicMandatory As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public CN_Line_WeightMandatory As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public AutoPrintEDIConsignment As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public AttachConnoteListToInvoiceEmail As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public OverseasDebtor As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public CN_Line_CubicMandatory As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public CN_Line_WeightMandatory As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public AutoPrintEDIConsignment As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public AttachConnoteListToInvoiceEmail As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public OverseasDebtor As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.INTERVAL")> Public InvoiceIntervalID As Long
     <icsSync.cls_Sync.Field(Sync:=True)> Public ConsignmentPricingMethod As Long
     <icsSync.cls_Sync.Field(Sync:=True)> Public WeightBasicChargeMethod As Long
-    <icsSync.cls_Sync.Field(Sync:=True)> Public UseLogoOnDespatchDoc As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public UseLogoOnDespatchDoc As DBConnector.YesNoType = DBConnector.YesNoType.No
     ''' <summary>
     ''' The logo image is synced. _LogoHasChanged is local state and is not.
     ''' </summary>
     <icsSync.cls_Sync.Field(Sync:=True)> Public Logo As System.Drawing.Image
-    <icsSync.cls_Sync.Field(Sync:=True)> Public UseLogoDangerousGoodsDoc As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public UseCustomMessageDG As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public UseLogoDangerousGoodsDoc As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public UseCustomMessageDG As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)> Public CustomMessageDG As String = ""
-    <icsSync.cls_Sync.Field(Sync:=True)> Public OverrideDefaultDespatchCopyNames As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public OverrideDefaultDespatchCopyNames As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)> Public DespatchCopyNames As String = ""
     <icsSync.cls_Sync.Field(Sync:=True)> Public CompBranch As String = ""
     <icsSync.cls_Sync.Field(Sync:=True)> Public DeliveryRunID As Long
@@ -131,22 +131,22 @@ Public Class cls_Debtor : Inherits icsSync.cls_Sync
     <icsSync.cls_Sync.Field(Sync:=True)> Public DeliverySequenceInRun As Integer
     <icsSync.cls_Sync.Field(Sync:=True)> Public DocumentCopies As Integer
     <icsSync.cls_Sync.Field(Sync:=True)> Public TradingName As String = ""
-    <icsSync.cls_Sync.Field(Sync:=True)> Public StockReturnOnHold As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public DelivDocPrintPickFees As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public DelivDocPrintFreightCharges As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public DelivDocPrintProductSell As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public StockReturnOnHold As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public DelivDocPrintPickFees As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public DelivDocPrintFreightCharges As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public DelivDocPrintProductSell As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)> Public MinShelfLifePerc As Integer
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.CONSIGNMENT_BARCODE_FORMATS")> Public ConsignBarcodeFmtID As Long = 0
-    <icsSync.cls_Sync.Field(Sync:=True)> Public PromptAddConsignments As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public ShowSKUInInvoiceAttachment As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public PromptAddConsignments As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public ShowSKUInInvoiceAttachment As DBConnector.YesNoType = DBConnector.YesNoType.No
     ''' <summary>
     ''' Both invoice format IDs refer to rows in DWZ_Form.
     ''' </summary>
     <icsSync.cls_Sync.Field(Sync:=True, DependantClass:="DBStructure.cls_DWZ_Form", GUIDLookup:=True, GUIDLookupTable:="DWZ_Form")> Public WMSInvoicePrintingFormatID As Long
     <icsSync.cls_Sync.Field(Sync:=True, DependantClass:="DBStructure.cls_DWZ_Form", GUIDLookup:=True, GUIDLookupTable:="DWZ_Form")> Public WMSInvoiceEmailFormatID As Long
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.CONSIGNMENT_PICKUP_OPTION")> Public ConsignmentPickupOptionID As Long
-    <icsSync.cls_Sync.Field(Sync:=True)> Public AttachInvoiceSummary As DBConnector.YesNoType = DBConnector.YesNoType.NO
-    <icsSync.cls_Sync.Field(Sync:=True)> Public StatementOutstandingInvOnly As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    <icsSync.cls_Sync.Field(Sync:=True)> Public AttachInvoiceSummary As DBConnector.YesNoType = DBConnector.YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public StatementOutstandingInvOnly As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)> Public InvoiceParent As Integer
     <icsSync.cls_Sync.Field(Sync:=True)> Public FreeStorageDays As Integer
     ''' <summary>

@@ -9,12 +9,12 @@ Public Class cls_DeliveryRun
     Public Description As String = ""
     Public DepotID As Long
     Public LastUpdated As DateTime
-    Public Active As YesNoType = YesNoType.Yes
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     Public Notes As String = ""
     ''' <summary>
     ''' New runs default to Active Yes and DoNotScheduleFlag No.
     ''' </summary>
-    Public DoNotScheduleFlag As YesNoType = YesNoType.No
+    Public DoNotScheduleFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
     Public SubcontractorID As Long
     Public AutoManifestTimeFrom As DateTime
     Public AutoManifestTimeTo As DateTime

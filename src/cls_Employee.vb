@@ -22,13 +22,13 @@ Public Class cls_Employee
     ''' New employees default to active and not counter staff.
     ''' </summary>
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.ReturnYes
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="User", DependantClass:="ICS_Security.cls_User")>
     Public LastUserID As Long
 
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public IsCounterStaff As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public IsCounterStaff As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     <icsSync.cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.SALESMAN")>
     Public SalesmanID As Long

@@ -7,7 +7,7 @@ Public Class cls_FML_Container
     Public ProductID As Long
     Public LastUpdated As Date
     Public Active As Integer
-    Public KiloCapacityFlag As DBConnector.YesNoType = DBConnector.YesNoType.Empty
+    Public KiloCapacityFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     'lines
     Public ContainerLines() As cls_FML_ContainerLine

@@ -8,10 +8,10 @@ Public Class cls_FML_FMWorkCentre
     Public MinQuantity As Double
     Public MaxQuantity As Double
     Public DefaultQuantity As Double
-    Public Active As YesNoType = YesNoType._YES
+    Public Active As YesNoType = YesNoType.Yes
     Public Lastupdated As System.DateTime
     Public LastUserID As Long
-    Public IsDefault As DBConnector.YesNoType = YesNoType._NO
+    Public IsDefault As DBConnector.YesNoType = YesNoType.No
     Public CapacityUOMID As Long
     Public _WorkCentre As cls_MFG_WorkCentre
     Public Sub New()

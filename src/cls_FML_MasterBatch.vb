@@ -28,7 +28,7 @@ Public Class cls_FML_MasterBatch
     ''' <summary>
     ''' Defaults to NO, so a new batch is schedulable unless this is set.
     ''' </summary>
-    Public DoNotSchedule As DBConnector.YesNoType = DBConnector.YesNoType.NO
+    Public DoNotSchedule As DBConnector.YesNoType = DBConnector.YesNoType.No
     'START: get Children BatchCards/BatchLines
     Public BatchLines() As cls_FML_BatchCard
     Public _ParentBatchCardID As Long

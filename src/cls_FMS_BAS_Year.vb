@@ -1,47 +1,47 @@
-<lantaviaSync.cls_Sync.Table("FMS_BAS_Year", IsSync:=True, SyncType:="lantaviaSync.cls_Sync")>
+<icsSync.cls_Sync.Table("FMS_BAS_Year", IsSync:=True, SyncType:="lantaviaSync.cls_Sync")>
 Public Class cls_FMS_BAS_Year
-    Inherits lantaviaSync.cls_Sync
+    Inherits icsSync.cls_Sync
 
     'ID BIGINT NOT NULL
-    <lantaviaSync.cls_Sync.Field(Sync:=False)>
+    <icsSync.cls_Sync.Field(Sync:=False)>
     Public ID As Int64
 
     'Name NVARCHAR(50)  DEFAULT ' ' NOT NULL 
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public Name As String = ""
 
     'StartDate DATETIME  DEFAULT (getdate()) NOT NULL 
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public StartDate As Date
 
     'EndDate DATETIME  DEFAULT (getdate()) NOT NULL 
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public EndDate As Date
 
     'NoOfPeriods INTEGER  DEFAULT ((0)) NOT NULL 
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public NoOfPeriods As Integer
 
     'Active INTEGER  DEFAULT ((1)) NOT NULL 
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public Active As Integer
 
     'LastUpdateUserID BIGINT  DEFAULT ((0)) NOT NULL 
-    <lantaviaSync.cls_Sync.Field(Sync:=True, DependantClass:="LANTAVIA_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")>
+    <icsSync.cls_Sync.Field(Sync:=True, DependantClass:="ICS_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")>
     Public LastUpdateUserID As Int64
 
     'LastUpdated DATETIME  DEFAULT (getdate()) NOT NULL 
-    <lantaviaSync.cls_Sync.Field(Sync:=True)>
+    <icsSync.cls_Sync.Field(Sync:=True)>
     Public LastUpdated As Date
 
     ' Not a DB Field
-    <lantaviaSync.cls_Sync.Field(Sync:=False)>
+    <icsSync.cls_Sync.Field(Sync:=False)>
     Public BAS_Calendar() As cls_FMS_BAS_Calendar
 
     ''' <summary>
     ''' This field is excluded from sync like BAS_Calendar, so it exists only in memory.
     ''' </summary>
-    <lantaviaSync.cls_Sync.Field(Sync:=False)>
+    <icsSync.cls_Sync.Field(Sync:=False)>
     Public _EndDate_PreviousValue As Date
 
     Public Function Clone(ByVal typConnection As clsConnectionVars) As cls_FMS_BAS_Year

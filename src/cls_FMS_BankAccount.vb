@@ -80,7 +80,7 @@ Public Class cls_FMS_BankAccount
     Public LastUpdated As Date
 
     <cls_Sync.Field(Sync:=True)>
-    Public Active As DBConnector.YesNoType = YesNoType.YES
+    Public Active As DBConnector.YesNoType = YesNoType.Yes
 
     <cls_Sync.Field([Sync]:=True)>
     Public ChequeNumber As Long

@@ -6,7 +6,7 @@ Imports icsSync
 ''' Receipt header. The Field attributes mark which members are synced, and the table each foreign
 ''' key refers to for GUID lookup.
 ''' </summary>
-<Table("FMS_CashReceiptsHeader", IsSync:=True, SyncType:="icsSync.cls_Sync")>
+<cls_Sync.Table("FMS_CashReceiptsHeader", IsSync:=True, SyncType:="icsSync.cls_Sync")>
 Public Class cls_FMS_CashReceiptsHeader
     Inherits cls_Sync
     ''' <summary>
@@ -18,14 +18,14 @@ Public Class cls_FMS_CashReceiptsHeader
     <Field(Sync:=True)> Public FolioNo As String = ""
     <Field(Sync:=True)> Public ReceiptDate As Date
     <Field(Sync:=True, DependantClass:="DBStructure.cls_Debtor", GUIDLookup:=True, GUIDLookupTable:="Debtor")> Public CustomerID As Int64
-    <Field(Sync:=True)> Public ParentFlag As YesNoType = YesNoType.NoValue 'OLD TABLE NOT USED
+    <Field(Sync:=True)> Public ParentFlag As YesNoType = YesNoType.No 'OLD TABLE NOT USED
     <Field(Sync:=True)> Public PaymentReference As String = ""
     <Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.PAYMENT_TYPE")> Public PaymentMethodID As Int64 'ADDED 18092020
     <Field(Sync:=True, DependantClass:="DBStructure.cls_FMS_BankAccount", GUIDLookup:=True, GUIDLookupTable:="FMS_BankAccount")> Public BankAccountID As Int64
     <Field(Sync:=True)> Public TotalAmount As Decimal 'ADDED 06012021
     <Field(Sync:=True)> Public SettlementDiscount As Double
     <Field(Sync:=False)> Public _SettlementDiscountAmount As Double = 0 'OLD TABLE NOT USED ADDED 06012021
-    <Field(Sync:=True)> Public IsPercentageDiscount As YesNoType = YesNoType.NoValue
+    <Field(Sync:=True)> Public IsPercentageDiscount As YesNoType = YesNoType.No
     <Field(Sync:=True)> Public CreatedDate As Date
     <Field(Sync:=True)> Public DDChequeReferenceNo As String = ""
     <Field(Sync:=True)> Public DDChequeBank As String = ""
@@ -35,15 +35,15 @@ Public Class cls_FMS_CashReceiptsHeader
     <Field(Sync:=True)> Public CreditCardNo As String = ""
     <Field(Sync:=True)> Public CreditCardNameOnCard As String = ""
     <Field(Sync:=True)> Public CreditCardExpiryDate As Date
-    <Field(Sync:=True)> Public IsDistributed As YesNoType = YesNoType.NoValue
+    <Field(Sync:=True)> Public IsDistributed As YesNoType = YesNoType.No
     <Field(Sync:=True)> Public UnAllocatedCash As Decimal
     <Field(Sync:=True)> Public UnAllocatedDiscount As Decimal
     <Field(Sync:=True)> Public UnAllocatedAdjustment As Decimal
     <Field(Sync:=True)> Public BatchReferenceNo As String
     <Field(Sync:=True, DependantClass:="DBStructure.cls_FMS_GL_Calendar", GUIDLookup:=True, GUIDLookupTable:="FMS_GL_Calendar")> Public GLPeriodID As Int64
-    <Field(Sync:=True)> Public ReconciliatedFlag As YesNoType = YesNoType.NoValue
+    <Field(Sync:=True)> Public ReconciliatedFlag As YesNoType = YesNoType.No
     <Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.PAYMENT_STATUS")> Public StatusID As Int64 'ADDED 20200420
-    <Field(Sync:=True)> Public AutoCalculateFlag As YesNoType = YesNoType.NoValue 'Added 30January2015
+    <Field(Sync:=True)> Public AutoCalculateFlag As YesNoType = YesNoType.No 'Added 30January2015
     ''' <summary>
     ''' VoucherID has a GUID lookup but is not synced.
     ''' </summary>
@@ -71,8 +71,8 @@ Public Class cls_FMS_CashReceiptsHeader
     <Field(Sync:=False)> Public WithholdingTaxForm As New cls_FMS_WithholdingTaxForm
     <Field(Sync:=False)> Public WithholdingTax As New List(Of cls_FMS_WithholdingTax) 'ADDED 20200610
     <Field(Sync:=False)> Public Adjustments As New List(Of cls_PaymentAdjustments) 'ADDED 20200619
-    <Field(Sync:=False)> Public _IsWithholdingTax As YesNoType = YesNoType.NoValue 'ADDED 20200605 Imported receipts WithholdingTaxAmount IsNotNull
-    <Field(Sync:=False)> Public _WasWithholdingTax As YesNoType = YesNoType.NoValue 'ADDED 20200611
+    <Field(Sync:=False)> Public _IsWithholdingTax As YesNoType = YesNoType.No 'ADDED 20200605 Imported receipts WithholdingTaxAmount IsNotNull
+    <Field(Sync:=False)> Public _WasWithholdingTax As YesNoType = YesNoType.No 'ADDED 20200611
     <Field(Sync:=False)> Public _CustomerCode As String = ""
     <Field(Sync:=False)> Public _CustomerName As String = ""
     <Field(Sync:=False)> Public _PaymentMethodCode As String = ""

@@ -6,7 +6,7 @@ Imports DBConnector
 ''' One receipt line, applying an amount, discount, withholding tax and adjustment to a single
 ''' document.
 ''' </summary>
-<Table("FMS_CashReceiptsLines", IsSync:=True, SyncType:="icsSync.cls_Sync")>
+<cls_Sync.Table("FMS_CashReceiptsLines", IsSync:=True, SyncType:="icsSync.cls_Sync")>
 Public Class cls_FMS_CashReceiptsLines
     Inherits cls_Sync
     <Field(Sync:=False)> Public ID As Int64
@@ -36,8 +36,8 @@ Public Class cls_FMS_CashReceiptsLines
     <Field(Sync:=False)> Public _DocType As String = ""
     <Field(Sync:=False)> Public _DocumentNo As String = "" 'ADDED 20220117
     <Field(Sync:=False)> Public _DocumentDate As Date 'ADDED 20220117
-    <Field(Sync:=False)> Public _ConsolidateInv As YesNoType = YesNoType.NoValue
-    <Field(Sync:=False)> Public _ServiceInv As YesNoType = YesNoType.NoValue
+    <Field(Sync:=False)> Public _ConsolidateInv As YesNoType = YesNoType.No
+    <Field(Sync:=False)> Public _ServiceInv As YesNoType = YesNoType.No
     <Field(Sync:=False)> Public _OrigExchangeRate As Decimal
 
     ''' <summary>

@@ -28,11 +28,11 @@ Public Class clsGLMappingHeader
         Try
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.TrueVal
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name,
                                                        typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.FalseVal
+                Case TrueFalseErrorType.False
                     dtrDR = dtsDataset.Tables(0).Rows(CInt(lRow))
 
                     FMS_GL_MappingHeader.ID = CLng(dtrDR("ID"))
@@ -365,10 +365,10 @@ Public Class clsGLMappingHeader
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dbsDataSet)
 
-                Case TrueFalseErrorType.TrueVal
+                Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
-                Case TrueFalseErrorType.FalseVal
+                Case TrueFalseErrorType.False
 
                     Dim dtrRow As DataRow
 

@@ -13,9 +13,9 @@ Public Class cls_FMS_GL_Location
     <cls_Sync.Field(Sync:=False)> Public ID As Long
     <cls_Sync.Field(Sync:=True)> Public Code As String = ""
     <cls_Sync.Field(Sync:=True)> Public Description As String = ""
-    <cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.YesNo_Yes
+    <cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.Yes
     <cls_Sync.Field(Sync:=True)> Public LastUpdated As Date
-<cls_Sync.Field(Sync:=True)>Public IsChildLocation As YesNoType = YesNoType.YesNo_No
+<cls_Sync.Field(Sync:=True)>Public IsChildLocation As YesNoType = YesNoType.No
     <cls_Sync.Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.GL_LOCATION_GROUP")> Public LocationGroupID As Long
     Function Clone(ByVal typConnection As clsConnectionVars) As cls_FMS_GL_Location
         Clone = Nothing

@@ -7,7 +7,7 @@ Public Class cls_FMS_GL_MonthlyMovement
 	Public MTDMovementAmount As Double
        Public EOYMovementAmount As Double
        Public BudgetAmount As Double
-       Public Revised As YesNoType = YesNoType.No
+       Public Revised As DBConnector.YesNoType = DBConnector.YesNoType.No
        Public RevisedAmount As Double
        ''' <summary>
        ''' Every field is a value type, so a shallow copy is a full copy. If the error handler

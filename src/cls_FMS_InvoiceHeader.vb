@@ -40,12 +40,12 @@ Public Class cls_FMS_InvoiceHeader
     <cls_Sync.Field(Sync:=True)> Public TotalTax As Decimal
     <cls_Sync.Field(Sync:=True)> Public SubTotal As Decimal
     <cls_Sync.Field(Sync:=True)> Public TotalExtras As Decimal
-    <cls_Sync.Field(Sync:=True)> Public ConsolidateInv As YesNoType = YesNoType.YesNo_No
+    <cls_Sync.Field(Sync:=True)> Public ConsolidateInv As YesNoType = YesNoType.No
     <cls_Sync.Field(Sync:=True)> Public PrintingLayoutID As Long
     <cls_Sync.Field(Sync:=True)> Public Notes As String = ""
     <cls_Sync.Field(Sync:=False, dependantClass:="DBStructure.cls_Language", GuidLookup:=True, GuidLookupTable:="Language")> Public LanguageID As Long
-    <cls_Sync.Field(Sync:=True)> Public InvoiceUpdated As YesNoType = YesNoType.YesNo_No
-    <cls_Sync.Field(Sync:=True)> Public IsDistributed As YesNoType = YesNoType.YesNo_No
+    <cls_Sync.Field(Sync:=True)> Public InvoiceUpdated As YesNoType = YesNoType.No
+    <cls_Sync.Field(Sync:=True)> Public IsDistributed As YesNoType = YesNoType.No
     <cls_Sync.Field(Sync:=True, dependantClass:="Param.INVOICE_STATUS", GuidLookup:=True, GuidLookupTable:="PARAM")> Public StatusID As Long
     <cls_Sync.Field(Sync:=True)> Public TextField1 As String = ""
     <cls_Sync.Field(Sync:=True)> Public TextField2 As String = ""
@@ -81,11 +81,11 @@ Public Class cls_FMS_InvoiceHeader
     <cls_Sync.Field(Sync:=True)> Public DateField1 As Date
     <cls_Sync.Field(Sync:=True)> Public DateField2 As Date
     <cls_Sync.Field(Sync:=True)> Public DateField3 As Date
-    <cls_Sync.Field(Sync:=True)> Public InvoicePrintedFlag As YesNoType = YesNoType.YesNo_No
+    <cls_Sync.Field(Sync:=True)> Public InvoicePrintedFlag As YesNoType = YesNoType.No
     <cls_Sync.Field(Sync:=True, dependantClass:="DBStructure.cls_FMS_GL_Calendar", GuidLookup:=True, GuidLookupTable:="FMS_GL_Calendar")> Public GLPeriodID As Long
     <cls_Sync.Field(Sync:=True)> Public TaxReported As Decimal
     <cls_Sync.Field(Sync:=True)> Public InvoiceMinimum As Decimal
-    <cls_Sync.Field(Sync:=True)> Public WasExported As YesNoType = YesNoType.YesNo_No
+    <cls_Sync.Field(Sync:=True)> Public WasExported As YesNoType = YesNoType.No
     <cls_Sync.Field(Sync:=True, dependantClass:="ICS_Security.cls_User", GuidLookup:=True, GuidLookupTable:="User")> Public CancelledUserID As Long
     <cls_Sync.Field(Sync:=True)> Public CancelledDate As Date
     <cls_Sync.Field(Sync:=True, dependantClass:="Param.INV_CANCEL_REASON", GuidLookup:=True, GuidLookupTable:="PARAM")> Public CancelReasonID As Long

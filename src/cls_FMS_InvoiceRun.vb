@@ -11,5 +11,5 @@ Public Class cls_FMS_InvoiceRun
     Public FromDate As Date
     Public UpToDate As Date
     Public UserID As Long
-    Public Invoiced As YesNoType = YesNoType.YesNo_No
+    Public Invoiced As YesNoType = YesNoType.No
 End Class

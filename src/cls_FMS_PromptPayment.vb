@@ -42,7 +42,7 @@ Imports icsSync.cls_Sync
        ''' </summary>
        <Field(Sync:=True, DBFieldName:="DDEFTLodgementReference")> Public DDEFTLodgmentReference As String = ""                      ' For Australia ACH File
        <Field(Sync:=True, DBFieldName:="ABA_FILE_CreatedFlag")> Public ABAFileCreatedFlag As YesNoType                                                      ' For Australia ACH File
-       <Field(Sync:=True)> Public DoNotApplyTax As YesNoType = YesNoType.NoType                    ' Tax Setup - Do Not Add New Tax
+       <Field(Sync:=True)> Public DoNotApplyTax As YesNoType = YesNoType.No                    ' Tax Setup - Do Not Add New Tax
        <Field(Sync:=True)> Public TaxID As String = ""                                             ' Tax Setup - NZ GST, UK VAT, PH VAT, AU ABN, US EIN
        <Field(Sync:=True)> Public CompBranch As String = ""                                        ' Tax Setup - Company Branch (used in Canada)
        <Field(Sync:=True, DependantClass:="DBStructure.cls_WMS_Warehouse", GUIDLookup:=True, GUIDLookupTable:="WMS_Warehouse")> Public WarehouseID As Long                                                     ' Global Field
@@ -56,8 +56,8 @@ Imports icsSync.cls_Sync
        <Field(Sync:=False)> Public WithholdingTaxForm As New cls_FMS_WithholdingTaxForm
        <Field(Sync:=False)> Public WithholdingTax As New List(Of cls_FMS_WithholdingTax)
        <Field(Sync:=False)> Public Adjustments As New List(Of cls_PaymentAdjustments)
-       <Field(Sync:=False)> Public _IsWithholdingTax As YesNoType = YesNoType.NoType
-       <Field(Sync:=False)> Public _WasWithholdingTax As YesNoType = YesNoType.NoType
+       <Field(Sync:=False)> Public _IsWithholdingTax As YesNoType = YesNoType.No
+       <Field(Sync:=False)> Public _WasWithholdingTax As YesNoType = YesNoType.No
        <Field(Sync:=False)> Public _WithholdingTaxAmount As Decimal
        <Field(Sync:=False)> Public _AdjustmentsTotal As Decimal
        <Field(Sync:=False)> Public _AdjustmentsAdditional As Decimal

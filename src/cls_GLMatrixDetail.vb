@@ -13,7 +13,7 @@ Public Class cls_GLMatrixDetail
     <cls_Sync.Field(sync:=True, dependantClass:="DBStructure.cls_FMS_GL_Account", GuidLookup:=True, GuidLookupTable:="FMS_GL_Account")> Public AccountID As Long = 0
     <cls_Sync.Field(sync:=True, dependantClass:="DBStructure.cls_FMS_GL_Location", GuidLookup:=True, GuidLookupTable:="FMS_GL_Location")> Public LocationID As Long = 0
     <cls_Sync.Field(sync:=True, dependantClass:="DBStructure.cls_FMS_GL_CostCentre", GuidLookup:=True, GuidLookupTable:="FMS_GL_CostCentre")> Public CostCentreID As Long = 0
-    <cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.YesNo_Yes
+    <cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.Yes
     Function Clone(ByVal typConnection As clsConnectionVars) As cls_GLMatrixDetail
         Clone = Nothing
         Dim typNewInfo As New cls_GLMatrixDetail

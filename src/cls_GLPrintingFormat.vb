@@ -6,12 +6,12 @@ Imports DBConnector
 Public Class cls_FMS_GL_PrintingFormat
     Public ID As Long
     Public Name As String = ""
-    Public BalanceFormat As YesNoType = YesNoType.YesNo_No
-    Public Active As YesNoType = YesNoType.YesNo_Yes
+    Public BalanceFormat As YesNoType = YesNoType.No
+    Public Active As YesNoType = YesNoType.Yes
     Public LastUpdated As Date
 Public ProfitLossFormatID As Long
 Public ReportByEnum As EnumGLPrintingFormatReportBy = EnumGLPrintingFormatReportBy.ReportByLocation
-    Public CashFlowFlag As YesNoType = YesNoType.YesNo_No
+    Public CashFlowFlag As YesNoType = YesNoType.No
     Public FormatLines() As cls_FMS_GL_PrintingFormatLine
 
     Function Clone(ByVal typConnection As clsConnectionVars) As cls_FMS_GL_PrintingFormat
@@ -42,33 +42,33 @@ End Class
 Public Class cls_FMS_GL_PrintingFormatLine
     Public ID As Long
     Public Name As String = ""
-    Public HeadingFlag As YesNoType = YesNoType.YesNo_No
-    Public IncludeInTotal As YesNoType = YesNoType.YesNo_No
+    Public HeadingFlag As YesNoType = YesNoType.No
+    Public IncludeInTotal As YesNoType = YesNoType.No
     Public TotalHeading As String = ""
     Public FromAccountNo As String = ""
     Public ToAccountNo As String = ""
-    Public ConsolAccount As YesNoType = YesNoType.YesNo_No
+    Public ConsolAccount As YesNoType = YesNoType.No
     Public FromCostCentreNo As String = ""
     Public ToCostCentreNo As String = ""
     Public FromLocationNo As String = ""
     Public ToLocationNo As String = ""
     Public CostCentreGroupID As Long = 0
     Public LocationGroupID As Long = 0
-    Public ConsolCostCentre As YesNoType = YesNoType.YesNo_No
-    Public NewPage As YesNoType = YesNoType.YesNo_No
+    Public ConsolCostCentre As YesNoType = YesNoType.No
+    Public NewPage As YesNoType = YesNoType.No
     Public ParentID As Long
     Public Level As Int32
     Public Position As Int32
     Public PrintingFormatID As Long
-    Public ShowHeading As YesNoType = YesNoType.YesNo_No
-    Public SalesTotalFlag As YesNoType = YesNoType.YesNo_No
-    Public TotalIncomeFlag As YesNoType = YesNoType.YesNo_No
-    Public ShowPercentOfIncome As YesNoType = YesNoType.YesNo_No
-    Public ShowPercentOfSales As YesNoType = YesNoType.YesNo_No
-    Public IsSubtractFromTotal As YesNoType = YesNoType.YesNo_No
-    Public IsOpeningBalance As YesNoType = YesNoType.YesNo_No
-    Public IsClosingBalance As YesNoType = YesNoType.YesNo_No
-    Public IsTotalMovement As YesNoType = YesNoType.YesNo_No
+    Public ShowHeading As YesNoType = YesNoType.No
+    Public SalesTotalFlag As YesNoType = YesNoType.No
+    Public TotalIncomeFlag As YesNoType = YesNoType.No
+    Public ShowPercentOfIncome As YesNoType = YesNoType.No
+    Public ShowPercentOfSales As YesNoType = YesNoType.No
+    Public IsSubtractFromTotal As YesNoType = YesNoType.No
+    Public IsOpeningBalance As YesNoType = YesNoType.No
+    Public IsClosingBalance As YesNoType = YesNoType.No
+    Public IsTotalMovement As YesNoType = YesNoType.No
     Public _IsNew As Boolean
     Public _IsDeleted As Boolean
     ''' <summary>

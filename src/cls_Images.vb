@@ -11,7 +11,7 @@ Public Class cls_Images
     Public Height As Double
     Public Size As Double
     Public Filename As String = ""
-    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.ReturnYes
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     Public ReleaseTypeID As Long
     Public LastUpdated As Date
     Public LastUserID As Long

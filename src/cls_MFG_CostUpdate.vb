@@ -17,20 +17,20 @@ Public Class cls_MFG_CostUpdate
     ''' <summary>
     ''' Every Yes/No option starts as iNo, so a new instance has every option off until it is set.
     ''' </summary>
-    Public ShowTheoryCols As YesNoType = YesNoType.iNo
-    Public ShowLastActualCols As YesNoType = YesNoType.iNo
-    Public ShowAverageCols As YesNoType = YesNoType.iNo
-    Public ShowVarianceCols As YesNoType = YesNoType.iNo
-    Public ShowMaterial As YesNoType = YesNoType.iNo
-    Public ShowLabour As YesNoType = YesNoType.iNo
-    Public ShowOverhead As YesNoType = YesNoType.iNo
-    Public ShowExternal As YesNoType = YesNoType.iNo
-    Public ShowPackaging As YesNoType = YesNoType.iNo
-    Public ShowTotal As YesNoType = YesNoType.iNo
-    Public FormulaFlag As YesNoType = YesNoType.iNo
-    Public CustomerCostFlag As YesNoType = YesNoType.iNo
+    Public ShowTheoryCols As YesNoType = YesNoType.No
+    Public ShowLastActualCols As YesNoType = YesNoType.No
+    Public ShowAverageCols As YesNoType = YesNoType.No
+    Public ShowVarianceCols As YesNoType = YesNoType.No
+    Public ShowMaterial As YesNoType = YesNoType.No
+    Public ShowLabour As YesNoType = YesNoType.No
+    Public ShowOverhead As YesNoType = YesNoType.No
+    Public ShowExternal As YesNoType = YesNoType.No
+    Public ShowPackaging As YesNoType = YesNoType.No
+    Public ShowTotal As YesNoType = YesNoType.No
+    Public FormulaFlag As YesNoType = YesNoType.No
+    Public CustomerCostFlag As YesNoType = YesNoType.No
     Public CustomerID As Long
-    Public CustomerStockOnly As YesNoType = YesNoType.iNo
+    Public CustomerStockOnly As YesNoType = YesNoType.No
     Public AddPercToMaterialCost As Double
     ''' <summary>
     ''' Declared without a size, so this is Nothing until assigned. For Each over it throws then, so

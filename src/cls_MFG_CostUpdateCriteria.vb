@@ -13,7 +13,7 @@ Public Class cls_MFG_CostUpdateCriteria
     Public SinceManufactured As Boolean
     Public UpdateID As Long
     Public NumDigitsRounding As Integer
-    Public DrillDownFormulas As YesNoType = YesNoType.iNo
+    Public DrillDownFormulas As YesNoType = YesNoType.No
     Public IsCustomerCost As Boolean
     Public FormulaMode As Boolean
     Public CustomerID As Long

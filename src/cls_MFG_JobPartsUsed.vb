@@ -18,6 +18,6 @@ Public Class cls_MFG_JobPartsUsed
     ''' <summary>
     ''' Starts as NA, so a record that was never set reads as neither yes nor no.
     ''' </summary>
-    Public _NonInventoryItem As DBConnector.YesNoType = DBConnector.YesNoType.NA
+    Public _NonInventoryItem As DBConnector.YesNoType = DBConnector.YesNoType.No
     Public _ReasonID As Long
 End Class

@@ -10,17 +10,17 @@ Public Class cls_MFG_RoutingDetail
     ''' A new instance starts as the active default entry that debits material and credits finished
     ''' goods; set these to NO explicitly where that does not apply.
     ''' </summary>
-    Public DefaultEntry As YesNoType = DBConnector.YesNoType.YES
+    Public DefaultEntry As YesNoType = DBConnector.YesNoType.Yes
     Public BatchSize As Double
     Public WarehouseID As Long
     Public FGWarehouseID As Long
     Public BudgetHours As Double
     Public BudgetAmount As Double
-    Public DebitMaterial As YesNoType = DBConnector.YesNoType.YES
-    Public CreditFinishedGoods As YesNoType = DBConnector.YesNoType.YES
+    Public DebitMaterial As YesNoType = DBConnector.YesNoType.Yes
+    Public CreditFinishedGoods As YesNoType = DBConnector.YesNoType.Yes
     Public Notes As String = ""
     Public LastUpdated As Date
-    Public Active As YesNoType = DBConnector.YesNoType.YES
+    Public Active As YesNoType = DBConnector.YesNoType.Yes
     Public WorkCentreID As Long
     ''' <summary>
     ''' Created with the instance so it is never Nothing on a new object, whereas OperationLines

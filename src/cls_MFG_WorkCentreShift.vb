@@ -70,9 +70,9 @@ Public Class clsWorkCentreShift
             ' rather than holding old entries.
             typWorkCentre.PreferredShifts.Clear()
             Select Case dbcConnector.DatasetIsEmpty(dsData)
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     'Ok
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     err.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
             End Select
@@ -101,9 +101,9 @@ Public Class clsWorkCentreShift
             Dim err As Handler = typConnection.chlHandler
 
             Select Case dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Empty
+                Case TrueFalseErrorType.True
                     Exit Try
-                Case TrueFalseErrorType.Err
+                Case TrueFalseErrorType.Error
                     err.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Try
             End Select

@@ -85,7 +85,7 @@ Public Class cls_POSOrderProduct
     Public Property AccessoryKit As Boolean
         Get
             ' Any value other than ynYes reads as False.
-            Return _ynIsAccessoryKit = YesNoType.ynYes
+            Return _ynIsAccessoryKit = YesNoType.Yes
         End Get
         Set(value As Boolean)
             ' The getter reads _ynIsAccessoryKit, so this setter only raises the notification.
@@ -131,7 +131,7 @@ Public Class cls_POSOrderProduct
             _ynIsAccessoryKit = value
             ' Assigning AccessoryKit raises its PropertyChanged for bound controls. The field
             ' must be set first so the notified value reads back correctly.
-            AccessoryKit = value = YesNoType.ynYes
+            AccessoryKit = value = YesNoType.Yes
         End Set
     End Property
 

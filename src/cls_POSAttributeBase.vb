@@ -34,8 +34,8 @@ Public MustInherit Class cls_POSAttributeBase
             Dim lstAttributes As List(Of Attribute) = Attribute.GetCustomAttributes(Me.GetType).ToList
             Dim typTable As cls_POSAttribute.Table = lstAttributes.Where(Function(f) f.TypeId.Name = "Table" AndAlso Not (f.TypeId.FullName.Contains("icsSync"))).FirstOrDefault
             If typConnection IsNot Nothing Then
-                ReferenceTypeID = clsParamVar.GetClass(Me.typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes._Long, typTable.Name, False).ID
-                Me.AttributeList = clsPOSAttribute.GetPOSAttributes(_SQL:="WHERE ReferenceTypeID = " & Me.ReferenceTypeID & " AND ReferenceID = " & Me.ID, typConnection:=Me.typConnection)
+                ReferenceTypeID = clsParamVar.GetClass(Me.typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.Code, typTable.Name, False).ID
+                Me.AttributeList = clsPOSAttribute.GetPOSAttributes(sSearchClause:="WHERE ReferenceTypeID = " & Me.ReferenceTypeID & " AND ReferenceID = " & Me.ID, typConnection:=Me.typConnection)
             End If
 
         Catch ex As Exception

@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' A staff group kept in step through cls_Sync with the POSEmployeeGroup table. The local ID and
@@ -14,10 +14,10 @@ Public Class cls_POSEmployeeGroup
     Public Description As String = ""
 
     <cls_Sync.Field(Sync:=True)>
-    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.YES
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 
     <cls_Sync.Field(Sync:=True)>
-    Public NotLoggedInGroup As DBConnector.YesNoType = DBConnector.YesNoType.YES
+    Public NotLoggedInGroup As DBConnector.YesNoType = DBConnector.YesNoType.Yes
 
     Private _sName As String = ""
     <cls_Sync.Field(Sync:=True)>

@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' One permission row linking a staff group to one referenced item of a given reference type.

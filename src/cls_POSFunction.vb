@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' A function placed in a POS group. Its values go to the sync table and to the POSFunction

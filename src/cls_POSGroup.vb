@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' A screen group that functions, grids, images and labels point to through POSGroupID. It is tied

@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' Link row joining one POS group to one screen. Both IDs depend on their parent classes and are

@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' An image placed in a POS group, stored in both the sync table and the POSImage attribute table.

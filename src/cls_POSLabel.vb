@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 ''' <summary>
 ''' A label placed in a POS group, stored in both the sync table and the POSLabel attribute table.

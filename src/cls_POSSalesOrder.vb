@@ -142,13 +142,13 @@ Public Class cls_POSSalesOrder
     Public Property IsCreditNote As YesNoType
         Get
             If _bIsCreditNote Then
-                Return YesNoType.YES
+                Return YesNoType.Yes
             Else
-                Return YesNoType.NO
+                Return YesNoType.No
             End If
         End Get
         Set(value As YesNoType)
-            _bIsCreditNote = (value = YesNoType.YES)
+            _bIsCreditNote = (value = YesNoType.Yes)
             ' Switching credit-note mode changes which branch of the tender calculation applies,
             ' so it is re-run at once.
             UpdateTenderAmounts(_decTenderTotal, _dblTotalAmount, _bIsCreditNote)
@@ -157,15 +157,15 @@ Public Class cls_POSSalesOrder
     Public Property IsLaybyOrder As YesNoType
         Get
             If IsLayby Then
-                Return YesNoType.YES
+                Return YesNoType.Yes
             Else
-                Return YesNoType.NO
+                Return YesNoType.No
             End If
         End Get
         Set(value As YesNoType)
             ' The first = assigns and the second compares, so IsLayby becomes True only for
-            ' YesNoType.YES.
-            IsLayby = value = YesNoType.YES
+            ' YesNoType.Yes.
+            IsLayby = value = YesNoType.Yes
         End Set
     End Property
 

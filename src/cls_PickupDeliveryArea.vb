@@ -10,7 +10,7 @@ Public Class cls_PickupDeliveryArea
     Public DepotID As Long
     Public DeliveryZoneID As Long
     Public Notes As String = ""
-    Public Active As YesNoType = YesNoType.Yes
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     Public LastUpdated As DateTime
     Public UserDef1 As String = ""
     Public UserDef2 As String = ""
@@ -19,9 +19,9 @@ Public Class cls_PickupDeliveryArea
     ''' <summary>
     ''' OnforwardFlag and DepotFlag default to No, and Active to Yes.
     ''' </summary>
-    Public OnforwardFlag As YesNoType = YesNoType.No
+    Public OnforwardFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
     Public OnforwarderID As Long
-    Public DepotFlag As YesNoType = YesNoType.No
+    Public DepotFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
     Public SubcontractorID As Long
     Public DeliveryRunID As Long
 

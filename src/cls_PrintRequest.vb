@@ -17,8 +17,8 @@ Public Class clsPrintRequest
         Try
             ' DatasetIsEmpty gives Error_, True_ or False_. Only Error_ is reported. An empty
             ' result silently returns a blank request with ID 0.
-            If Not (typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error_) Then
-                If (typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.False_) Then
+            If Not (typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.Error) Then
+                If (typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.False) Then
                     ' lRow must be a valid row index and fit in an Integer, otherwise the
                     ' exception is reported and the blank request is returned.
                     drwRecord = dtsDataset.Tables(0).Rows(CInt(lRow))
@@ -371,7 +371,7 @@ Public Class clsPrintRequest
 
             dtsDocumentStorage = GetDocumentStorageDTS(typConnection, lCustOrderID)
 
-            If (typConnection.dbcConnector.DatasetIsEmpty(dtsDocumentStorage) = TrueFalseErrorType.False_) Then
+            If (typConnection.dbcConnector.DatasetIsEmpty(dtsDocumentStorage) = TrueFalseErrorType.False) Then
                 ' Only the first matching stored document is printed when several match.
                 lDocStorageID = CLng(dtsDocumentStorage.Tables(0).Rows(0).Item("ID"))
                 strFilename = CStr(dtsDocumentStorage.Tables(0).Rows(0).Item("Filename"))

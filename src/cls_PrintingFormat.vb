@@ -23,9 +23,9 @@ Public Class cls_PrintingFormat
     ''' and values when reading.
     ''' </summary>
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public IsModified As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public IsModified As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public DoNotRelease As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public DoNotRelease As DBConnector.YesNoType = DBConnector.YesNoType.No
 
 #Region "Extended By Variables"
     '

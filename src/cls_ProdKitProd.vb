@@ -1,5 +1,5 @@
 Imports DBConnector
-Imports lantaviaSync.cls_Sync
+Imports icsSync.cls_Sync
 
 ''' <summary>
 ''' One component line of a kit. Both product keys point at Product. Fields marked Sync:=True are
@@ -7,7 +7,7 @@ Imports lantaviaSync.cls_Sync
 ''' </summary>
 <Table("ProdKitProd", IsSync:=True, SyncType:="lantaviaSync.cls_Sync")>
 Public Class cls_ProdKitProd
-    Inherits lantaviaSync.cls_Sync
+    Inherits icsSync.cls_Sync
 
     ''' <summary>
     ''' The local key is excluded from sync.

@@ -1,11 +1,11 @@
-Imports lantaviaSync.cls_Sync
+Imports icsSync.cls_Sync
 
 ''' <summary>
 ''' One description of a given type for a product. It is synced like the kit lines.
 ''' </summary>
 <Table("ProductDescription", IsSync:=True, SyncType:="lantaviaSync.cls_Sync")>
 Public Class cls_ProductDescription
-    Inherits lantaviaSync.cls_Sync
+    Inherits icsSync.cls_Sync
 
     <Field(Sync:=False)> _
     Public ID As Long                                   'PK

@@ -266,7 +266,7 @@ Public Class clsQA_AnswerLine
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsPreTripAnswerLines)
                 ' On a query error the empty view created above is returned, not Nothing; Nothing
                 ' only comes back after an exception.
-                Case TrueFalseErrorType.Error
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
                 Case Else
                     gcmlFunction.SetDefault(dtsPreTripAnswerLines, "")

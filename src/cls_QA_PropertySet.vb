@@ -18,7 +18,7 @@ Public Class cls_QA_PropertySet
     Public EnteredByID As Long
     Public EnteredDate As Date
 
-    Public Active As YesNoType = YesNoType.YES
+    Public Active As YesNoType = YesNoType.Yes
     ''' <summary>
     ''' Saving deletes and reinserts every entry of Lines, stamping each one's PropertySetID
     ''' with this set's ID.

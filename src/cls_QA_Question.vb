@@ -14,7 +14,7 @@ Public Class cls_QA_Question
   ''' Defaults to Uninitialised, so a flag that was never set can be told apart from an explicit Yes
   ''' or No.
   ''' </summary>
-  Public AnswerRequiredFlag As DBConnector.YesNoType = DBConnector.YesNoType.Uninitialised
+  Public AnswerRequiredFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
   Public IncorrectPrompt As String = ""
   Public SpawnCorrectQuestionID As Long
   Public SpawnIncorrectQuestionID As Long

@@ -22,7 +22,7 @@ Public Class cls_SQLStatements
     ' Decides whether the list is manually executed.
     '
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public ManualList As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public ManualList As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     <icsSync.cls_Sync.Field(Sync:=True)>
     Public LastUpdated As Date
@@ -31,13 +31,13 @@ Public Class cls_SQLStatements
     Public UserID As Long
 
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public IncludeSummary As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public IncludeSummary As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public IsModified As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public IsModified As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     <icsSync.cls_Sync.Field(Sync:=True)>
-    Public PreventInstantSearch As DBConnector.YesNoType = DBConnector.YesNoType.ReturnNo
+    Public PreventInstantSearch As DBConnector.YesNoType = DBConnector.YesNoType.No
 
     <icsSync.cls_Sync.Field(Sync:=True)>
     Public Notes As String = String.Empty

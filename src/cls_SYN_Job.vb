@@ -16,7 +16,7 @@ Public Class cls_SYN_Job
     Public ReferenceTypeID As Long
     Public SQLStatement As String = ""
     Public Notes As String = ""
-    Public Active As YesNoType = YesNoType.YesValue
+    Public Active As YesNoType = YesNoType.Yes
     Public LastUpdated As DateTime
     Public UserID As Long
 

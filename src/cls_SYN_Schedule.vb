@@ -16,7 +16,7 @@ Public Class cls_SYN_Schedule
     Public EndDateTime As DateTime
     Public FrequencyTypeID As Long
     Public Frequency As Integer
-    Public Active As YesNoType = YesNoType.YesValue
+    Public Active As YesNoType = YesNoType.Yes
     Public LastUpdated As DateTime
     Public UserID As Long
 

@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 ''' <summary>
 ''' Every field is flagged Sync:=False, matching IsSync:=False on the table attribute.
 ''' </summary>

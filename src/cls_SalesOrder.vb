@@ -53,7 +53,7 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=False, DependantClass:="DBStructure.cls_PickupDeliveryArea", GUIDLookup:=True, GUIDLookupTable:="PickupDeliveryArea")>
     Public DestinationAreaID As Long
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public DeliveryFlag As DBConnector.YesNoType = DBConnector.YesNoType.YT_YES
+    Public DeliveryFlag As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     <icsSync.cls_Sync.Field(sync:=True)>
     Public DeliveryDate As Date
     <icsSync.cls_Sync.Field(sync:=True)>
@@ -83,7 +83,7 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=True)>
     Public DespatchDockedPrinted As Integer
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public AllowPartialBackorders As DBConnector.YesNoType = DBConnector.YesNoType.YT_YES
+    Public AllowPartialBackorders As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     <icsSync.cls_Sync.Field(sync:=True)>
     Public [Operator] As String = ""
     <icsSync.cls_Sync.Field(sync:=True)>
@@ -127,7 +127,7 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.SALES_AREA")>
     Public SalesAreaID As Long
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public TaxExemptFlag As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public TaxExemptFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=True)>
     Public TaxExempt As String = ""
     <icsSync.cls_Sync.Field(sync:=True, DependantClass:="DBStructure.cls_FMS_InvoiceHeader", GUIDLookup:=True, GUIDLookupTable:="FMS_InvoiceHeader")>
@@ -135,13 +135,13 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.CARRIER")>
     Public CarrierID As Long
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public IsDirectInvoice As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public IsDirectInvoice As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public IsCreditNote As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public IsCreditNote As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=False, DependantClass:="DBStructure.cls_SalesOrder_Quote", GUIDLookup:=True, GUIDLookupTable:="SalesOrder_Quote")>
     Public QuoteID As Long
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public CreditStock As DBConnector.YesNoType = DBConnector.YesNoType.YT_YES
+    Public CreditStock As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     <icsSync.cls_Sync.Field(sync:=False, DependantClass:="DBStructure.cls_FMS_InvoiceHeader", GUIDLookup:=True, GUIDLookupTable:="FMS_InvoiceHeader")>
     Public CreditInvoiceID As Long
     <icsSync.cls_Sync.Field(sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.CREDIT_REASON")>
@@ -155,7 +155,7 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=False)>
     Public SalesOrderID As Long
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public DeliveryRequired As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public DeliveryRequired As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=True, DependantClass:="ICS_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")>
     Public AssignedToID As Long
     <icsSync.cls_Sync.Field(sync:=True, DependantClass:="ICS_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")>
@@ -171,9 +171,9 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=True)>
     Public TextField3 As String = ""
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public FlagField1 As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public FlagField1 As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public FlagField2 As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public FlagField2 As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=False, DependantClass:="DBStructure.cls_SalesOrderBulkSlip", GUIDLookup:=True, GUIDLookupTable:="SalesOrderBulkSlip")>
     Public BulkPickSlipID As Long
     <icsSync.cls_Sync.Field(sync:=False, DependantClass:="DBStructure.cls_TMS_Subcontractor", GUIDLookup:=True, GUIDLookupTable:="TMS_Subcontractor")>
@@ -183,7 +183,7 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=True)>
     Public TotalCartons As Decimal = 0
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public IsImported As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public IsImported As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.SALES_ORDER_TYPE")>
     Public OrderTypeID As Long = 0
     <icsSync.cls_Sync.Field(sync:=True, DependantClass:="DBStructure.cls_WMS_Warehouse", GUIDLookup:=True, GUIDLookupTable:="WMS_Warehouse")>
@@ -211,7 +211,7 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=True)>
     Public ExchangeRate As Decimal
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public AllowReceiptByCarton As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public AllowReceiptByCarton As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=True)>
     Public ActualDespatchDate As Date
     <icsSync.cls_Sync.Field(sync:=False)>
@@ -254,7 +254,7 @@ Public Class cls_SalesOrder
     <icsSync.cls_Sync.Field(sync:=False)>
     Public _WarehouseDespatchLocationID As Long
     <icsSync.cls_Sync.Field(sync:=False)>
-    Public _WarehouseRFFlag As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public _WarehouseRFFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=False)>
     Public _CreditSalesOrderID As Long
     <icsSync.cls_Sync.Field(sync:=False)>

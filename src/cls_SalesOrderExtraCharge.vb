@@ -27,7 +27,7 @@ Public Class cls_SalesOrderExtraCharge
     <icsSync.cls_Sync.Field(sync:=True)>
     Public OnCostTotal As Double
     <icsSync.cls_Sync.Field(sync:=True)>
-    Public ManualOverride As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public ManualOverride As DBConnector.YesNoType = DBConnector.YesNoType.No
     ''' <summary>
     ''' Underscore fields are not synced and carry local working values only.
     ''' </summary>
@@ -36,8 +36,8 @@ Public Class cls_SalesOrderExtraCharge
     <icsSync.cls_Sync.Field(sync:=False)>
     Public _ChargeDesc As String = ""
     <icsSync.cls_Sync.Field(sync:=False)>
-    Public _IsCost As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public _IsCost As DBConnector.YesNoType = DBConnector.YesNoType.No
     <icsSync.cls_Sync.Field(sync:=False)>
-    Public _IsFreight As DBConnector.YesNoType = DBConnector.YesNoType.YT_NO
+    Public _IsFreight As DBConnector.YesNoType = DBConnector.YesNoType.No
 
 End Class

@@ -5,7 +5,7 @@ Public Class cls_SalesOrderPackage
     Public PackageID As Long
     Public CreatedAfterDespatch As DBConnector.YesNoType = DBConnector.YesNoType.No
 
-    Public Function Clone(ByVal typConnection As DBConnector.clsConnectionVars) As cls_SalesOrderPackage
+    Public Function Clone(ByVal typConnection As clsConnectionVars) As cls_SalesOrderPackage
         Dim NewO As New cls_SalesOrderPackage
         Try
             NewO = CType(Me.MemberwiseClone(), cls_SalesOrderPackage)

@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 ''' <summary>
 ''' One sender/receiver to depot and area link.
 ''' </summary>

@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 <cls_Sync.Table("StocktakeDepartment", , , IsSync:=True, SyncType:=GetType(cls_Sync))>
 Public Class cls_StocktakeDepartment

@@ -1,4 +1,4 @@
-Imports lantaviaSync
+Imports icsSync
 
 <cls_Sync.Table("StocktakeLineCount",, IsSync:=True, SyncType:=GetType(cls_Sync))>
 Public Class cls_StocktakeLineCount
@@ -9,9 +9,9 @@ Public Class cls_StocktakeLineCount
   <cls_Sync.Field(True, DependantClass:="DBStructure.cls_Stocktake", GUIDLookup:=True, GUIDLookupTable:="Stocktake")> Public StocktakeID As Long
   <cls_Sync.Field(True, DependantClass:="DBStructure.cls_StocktakeLine", GUIDLookup:=True, GUIDLookupTable:="StocktakeLine")> Public StocktakeLineID As Long
   <cls_Sync.Field(True)> Public CountQty As Double
-  <cls_Sync.Field(True, DependantClass:="LANTAVIA_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")> Public EnteredByID As Long
+  <cls_Sync.Field(True, DependantClass:="ICS_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")> Public EnteredByID As Long
   <cls_Sync.Field(True)> Public EnteredDate As Date
-  <cls_Sync.Field(True, DependantClass:="LANTAVIA_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")> Public LastUserID As Long
+  <cls_Sync.Field(True, DependantClass:="ICS_Security.cls_User", GUIDLookup:=True, GUIDLookupTable:="User")> Public LastUserID As Long
   <cls_Sync.Field(True)> Public LastUpdated As Date
   ''' <summary>
   ''' UOMID and LocationID both resolve through the PARAM lookup table. DependantClass tells them

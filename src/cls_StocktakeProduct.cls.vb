@@ -1,6 +1,6 @@
-Imports lantaviaSync
+Imports icsSync
 
-<lantaviaSync.cls_Sync.Table("StocktakeProduct", , , IsSync:=True, SyncType:=GetType(lantaviaSync.cls_Sync))>
+<icsSync.cls_Sync.Table("StocktakeProduct", , , IsSync:=True, SyncType:=GetType(icsSync.cls_Sync))>
 Public Class cls_StocktakeProduct
   Inherits cls_Sync
 

@@ -1,5 +1,5 @@
-Imports lantaviaSync
-Imports lantaviaSync.cls_Sync
+Imports icsSync
+Imports icsSync.cls_Sync
 Imports System.Reflection
 ''' <summary>
 ''' Each instance describes how one class or Param group is synced: chunk sizes, direction, pre and

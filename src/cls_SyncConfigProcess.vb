@@ -1,5 +1,5 @@
-Imports lantaviaSync
-Imports lantaviaSync.cls_Sync
+Imports icsSync
+Imports icsSync.cls_Sync
 
 ''' <summary>
 ''' Each row is one method run before or after a config's sync, on the host and in the run mode

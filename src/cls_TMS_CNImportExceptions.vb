@@ -12,6 +12,6 @@ Public Class cls_TMS_CNImportExceptions
 	''' <summary>
 	''' Text fields start empty, and a new record starts as not cleared.
 	''' </summary>
-	Public IsExceptionCleared As YesNoType = YesNoType.NO
+	Public IsExceptionCleared As YesNoType = YesNoType.No
 
 End Class

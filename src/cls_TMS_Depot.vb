@@ -6,7 +6,7 @@ Public Class cls_TMS_Depot
     Public Name As String = ""
     Public ContactPerson As String = ""
     Public AddressID As Long
-    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.YesNo_Yes
+    Public Active As DBConnector.YesNoType = DBConnector.YesNoType.Yes
     Public BranchID As Long
     Public _BranchCode As String = ""
     Public _BranchName As String = ""
@@ -18,7 +18,7 @@ Public Class cls_TMS_Depot
     Public UserDef4 As String = ""
     Public RMWarehouseID As Long
     Public TimeZoneID As Long
-    Public VirtualDepot As DBConnector.YesNoType = DBConnector.YesNoType.YesNo_No
+    Public VirtualDepot As DBConnector.YesNoType = DBConnector.YesNoType.No
     ''' <summary>
     ''' Created with each record, so address fields can be set without creating one first.
     ''' </summary>

@@ -15,7 +15,7 @@ Public Class cls_TMS_DriverPaymtHeader
 	Public LastUpdatedBy As Long
 	Public CreatedDate As Date
 	Public LastUpdated As Date
-	Public Printed As DBConnector.YesNoType = DBConnector.YesNoType.NO_VALUE
+	Public Printed As DBConnector.YesNoType = DBConnector.YesNoType.No
 	Public NetAmount As Decimal
 	Public TotalTax As Decimal
 	Public TotalAmount As Decimal

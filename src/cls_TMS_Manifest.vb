@@ -13,6 +13,7 @@ Public Class cls_TMS_Manifest
     ''' </summary>
     Public ManifestNumber As String = ""                                         ''' ManifestNumber varchar(8) [index 1]
     Public DateEntered As Date                                         ''' DateEntered smalldatetime
+    Public DepartmentCodeID As Long                                    ''' DepartmentID as int
     Public FromDepotID As Long                                         ''' FromDepotID as int
     Public ToDepotID As Long           ''' ToDepotID as int
     Public StatusID As Long                                         ''' StatusID as integer

@@ -1,4 +1,4 @@
-Imports DBConnector.DBConnector
+Imports DBConnector
 
 Public Class cls_TMS_QuestionSet
     Public ID As Long

@@ -16,7 +16,7 @@ Public Class cls_TMS_WorkDiary
 	Public BookStateID As Long
 	Public TimeZoneID As Long
 	Public DepotID As Long
-	Public BFMFlag As DBConnector.YesNoType = DBConnector.YesNoType.No_Value
+	Public BFMFlag As DBConnector.YesNoType = DBConnector.YesNoType.No
 	Public PreTripCheckFlag As Integer
 	Public CheckTime As Date
 	Public Notes As String = ""
@@ -29,7 +29,7 @@ Public Class cls_TMS_WorkDiary
 	Public LastUserID As Long
 	Public BreachFlag As Integer
 	Public CompBreachFlag As Integer
-	Public HasValidated As DBConnector.YesNoType = DBConnector.YesNoType.No_Value
+	Public HasValidated As DBConnector.YesNoType = DBConnector.YesNoType.No
 	Public StatusID As Long
 
 	Public _OrigDiaryDate As Date

@@ -198,7 +198,7 @@ Public Class cls_TaskSchedule
             ' the connection passed to the constructor.
             If _TaskType <> 0 Then
                 Dim prmTask As New cls_Param
-                prmTask = clsParamVar.GetClass(_typConnection, "TASKSCHEDULE", ReturnTypes.NumericValue, _TaskType, False)
+                prmTask = clsParamVar.GetClass(_typConnection, "TASKSCHEDULE", ReturnTypes.NumField1, _TaskType, False)
                 ' An existing TaskID is kept; it is only filled from the parameter row when still
                 ' unset.
                 If TaskID = 0 Then

@@ -21,7 +21,7 @@ Inherits icsSync.Cls_Sync
     <Cls_Sync.Field(Sync:=True, _
                 GUIDLookup:=True, _
                 GUIDLookupTable:="PARAM", _
-                DependantClass:=GetType(Param.SALES_RECEIPT_PRINTER))> Public PrinterID As Long
+                DependantClass:="Param.SALES_RECEIPT_PRINTER")> Public PrinterID As Long
     <Cls_Sync.Field(Sync:=True, _
                 DependantClass:=GetType(cls_ComPortCommands), _
                 GUIDLookup:=True, _
@@ -41,7 +41,7 @@ Inherits icsSync.Cls_Sync
     ''' <summary>
     ''' New tills start active.
     ''' </summary>
-    <Cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.RCYes
+    <Cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.Yes
     <Cls_Sync.Field(Sync:=True, DependantClass:=GetType(DBStructure.cls_WMS_Warehouse), GUIDLookup:=True, GUIDLookupTable:="WMS_Warehouse", FilterName:="WarehouseId")> Public WarehouseID As Long
     <Cls_Sync.Field(Sync:=True, _
                 DependantClass:=GetType(cls_FMS_BankAccount), _

@@ -19,7 +19,7 @@ Inherits icsSync.Cls_Sync
                DependantClass:=GetType(ICS_Security.cls_User), _
                GUIDLookup:=True, _
                GUIDLookupTable:="User")> Public UserID As Long
-    <Cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.RCYes
+    <Cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.Yes
     ''' <summary>
     ''' EmployeeID has no Cls_Sync.Field attribute, unlike every other field here.
     ''' </summary>

@@ -15,11 +15,11 @@ Inherits icsSync.Cls_Sync
     <Cls_Sync.Field(Sync:=True, _
                     GUIDLookup:=True, _
                     GUIDLookupTable:="PARAM", _
-                    DependantClass:=GetType(Param.DENOMINATION))> Public DenominationID As Long
+                    DependantClass:="Param.DENOMINATION")> Public DenominationID As Long
     <Cls_Sync.Field(Sync:=True, _
                     GUIDLookup:=True, _
                     GUIDLookupTable:="PARAM", _
-                    DependantClass:=GetType(Param.TENDER_TYPE))> Public PaymentMethodID As Long
+                    DependantClass:="Param.TENDER_TYPE")> Public PaymentMethodID As Long
     <Cls_Sync.Field(Sync:=True)> Public Quantity As Long
     <Cls_Sync.Field(Sync:=True)> Public IsClosingBalance As YesNoType
     <Cls_Sync.Field(Sync:=True)> Public LastUpdated As Date

@@ -7,7 +7,7 @@ Imports icsSync.cls_Sync
 ''' </summary>
 <Table("UnmatchedBarcodes", IsSync:=False, SyncType:="icsSync.cls_Sync")>
 Public Class cls_UnmatchedBarcodes
-    Inherits cls_Sync
+    Inherits icsSync.cls_Sync
 
     <Field(Sync:=False)>
     Public ID As Long

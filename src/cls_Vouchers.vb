@@ -16,7 +16,7 @@ Public Class clsVoucherTxn
             ' defaults, with ID 0.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.Success
+                Case DBConnector.TrueFalseErrorType.False
 
                     Dim dtrRow As DataRow
 
@@ -37,9 +37,9 @@ Public Class clsVoucherTxn
 
                     dtrRow = Nothing
 
-                Case DBConnector.TrueFalseErrorType.Fail
+                Case DBConnector.TrueFalseErrorType.True
                     'End of file
-                Case DBConnector.TrueFalseErrorType.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
             End Select
 

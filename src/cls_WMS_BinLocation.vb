@@ -162,12 +162,12 @@ Public Class clsBinLocation_ML
                             " WHERE [WMS_BinLocationID] = " & lWMS_BinLocationID & " AND [LanguageID] = " & iLanguageID)
             Dim myDataSet As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(myDataSet)
-                Case DBConnector.DatasetIsEmptyState.Err
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
-                Case DBConnector.DatasetIsEmptyState.No_Records
+                Case DBConnector.TrueFalseErrorType.True
                     Return True
-                Case DBConnector.DatasetIsEmptyState.Has_Records
+                Case DBConnector.TrueFalseErrorType.False
                     Return False
             End Select
         Catch ex As Exception

@@ -8,13 +8,13 @@ Public Class cls_WMS_CycleCountDays
   ''' <summary>
   ''' Every day flag defaults to No, so a new record selects no days until one is set.
   ''' </summary>
-  Public MondayFlag As YesNoType = YesNoType._No
-  Public TuesdayFlag As YesNoType = YesNoType._No
-  Public WednesdayFlag As YesNoType = YesNoType._No
-  Public ThursdayFlag As YesNoType = YesNoType._No
-  Public FridayFlag As YesNoType = YesNoType._No
-  Public SaturdayFlag As YesNoType = YesNoType._No
-  Public SundayFlag As YesNoType = YesNoType._No
+  Public MondayFlag As YesNoType = YesNoType.No
+  Public TuesdayFlag As YesNoType = YesNoType.No
+  Public WednesdayFlag As YesNoType = YesNoType.No
+  Public ThursdayFlag As YesNoType = YesNoType.No
+  Public FridayFlag As YesNoType = YesNoType.No
+  Public SaturdayFlag As YesNoType = YesNoType.No
+  Public SundayFlag As YesNoType = YesNoType.No
 
 
 End Class

@@ -10,9 +10,9 @@ Public Class cls_WMS_CycleCountHeader
   ''' <summary>
   ''' A new header is Active with UngradedOnlyFlag No.
   ''' </summary>
-  Public Active As YesNoType = YesNoType._Yes
+  Public Active As YesNoType = YesNoType.Yes
   Public PrincipalID As Long
-  Public UngradedOnlyFlag As YesNoType = YesNoType._No
+  Public UngradedOnlyFlag As YesNoType = YesNoType.No
 
 
   ''' <summary>

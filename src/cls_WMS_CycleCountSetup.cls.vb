@@ -13,7 +13,7 @@ Public Class cls_WMS_CycleCountSetup
   ''' <summary>
   ''' UngradedOnlyFlag defaults to No. CycleCountDays starts as an empty list, never Nothing.
   ''' </summary>
-  Public UngradedOnlyFlag As YesNoType = YesNoType._No
+  Public UngradedOnlyFlag As YesNoType = YesNoType.No
 
   Public CycleCountDays As New List(Of cls_WMS_CycleCountDays)
 

@@ -122,7 +122,7 @@ Public Class clsCostUpdateMethodVar
 	''' named by eField. Returns an empty string when the load failed, no row matches or an
 	''' error occurs.
 	''' </summary>
-	Public Shared Function GetValue(ByVal eStatus As DBStructure.eCostUpdateMethod, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ValueDescription) As String
+	Public Shared Function GetValue(ByVal eStatus As DBStructure.eCostUpdateMethod, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
 		Dim sRetVal As String = ""
 
 		Try

@@ -20,7 +20,7 @@ Public Class cls_WMS_StorageCharge
     Public LastUpdated As Date
     Public LastUserID As Long
     Public DebtorID As Long
-    Public MultipleServiceCharges As DBConnector.YesNoType = DBConnector.YesNoType.NoValue
+    Public MultipleServiceCharges As DBConnector.YesNoType = DBConnector.YesNoType.No
     Public CalculationMethod As eStorageCalculationType = eStorageCalculationType.cstStorageChargeBasedOnRecordedSOH ' Which type of calculation method are we going to use to calculate the storage charge.
     ' Not recorded in db but used for calculating the charges for the storage.
     Public StorageChargeSummary As New List(Of cls_WMS_StorageChargeSummary)

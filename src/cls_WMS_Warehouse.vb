@@ -37,7 +37,7 @@ Public Class cls_WMS_Warehouse
     <icsSync.cls_Sync.Field(Sync:=True)> Public UserDef2 As String = ""
     <icsSync.cls_Sync.Field(Sync:=True)> Public UserDef3 As String = ""
     <icsSync.cls_Sync.Field(Sync:=True)> Public UserDef4 As String = ""
-    <icsSync.cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.Y_Yes
+    <icsSync.cls_Sync.Field(Sync:=True)> Public Active As YesNoType = YesNoType.Yes
     <icsSync.cls_Sync.Field(Sync:=True)> Public LastUpdated As Date
 
     <icsSync.cls_Sync.Field(Sync:=True)> Public SingleBinProduct As Integer
@@ -49,15 +49,15 @@ Public Class cls_WMS_Warehouse
     <icsSync.cls_Sync.Field(Sync:=False)> Public ReceiptLocationID As Long
     <icsSync.cls_Sync.Field(Sync:=False)> Public DespatchLocationID As Long
     <icsSync.cls_Sync.Field(Sync:=False)> Public CrossDockBinLocationID As Long
-    <icsSync.cls_Sync.Field(Sync:=True)> Public RFBarcodeFlag As YesNoType = YesNoType.Y_No
-    <icsSync.cls_Sync.Field(Sync:=True)> Public OperatorPickFlag As YesNoType = YesNoType.Y_No
-    <icsSync.cls_Sync.Field(Sync:=True)> Public IsShipper As YesNoType = YesNoType.Y_No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public RFBarcodeFlag As YesNoType = YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public OperatorPickFlag As YesNoType = YesNoType.No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public IsShipper As YesNoType = YesNoType.No
     ''' <summary>
     ''' This lookup points back at WMS_Warehouse, so one warehouse record can name another as its
     ''' parent.
     ''' </summary>
     <icsSync.cls_Sync.Field(Sync:=True, DependantClass:="DBStructure.cls_WMS_Warehouse", GUIDLookup:=True, GUIDLookupTable:="WMS_Warehouse")> Public ParentWarehouseID As Long
-    <icsSync.cls_Sync.Field(Sync:=True)> Public UseCycleCounting As YesNoType = YesNoType.Y_No
+    <icsSync.cls_Sync.Field(Sync:=True)> Public UseCycleCounting As YesNoType = YesNoType.No
     ''' <summary>
     ''' Unlike the other text fields, this field and OrderNumberPrefix have no initializer, so they
     ''' start as Nothing rather than an empty string.

@@ -31,13 +31,13 @@ Partial Public Class clsBatchCard
             ' A failed query is reported through the handler before returning an error, so callers
             ' can tell a failure apart from a card with no picks.
             Select Case (typConnection.dbcConnector.DatasetIsEmpty(dsPart))
-                Case ErrorReturn
+                Case TrueFalseErrorType.Error
                     Call typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                    Return ErrorReturn
-                Case ReturnedData
-                    Return TrueReturn
+                    Return TrueFalseErrorType.Error
+                Case TrueFalseErrorType.False
+                    Return TrueFalseErrorType.True
                 Case Else
-                    Return FalseReturn
+                    Return TrueFalseErrorType.False
             End Select
 
         Catch ex As Exception

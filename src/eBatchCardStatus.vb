@@ -10,4 +10,6 @@ Public Enum eBatchCardStatus
     Updated = 5
     Proposed = 6
     ForecastProposed = 7
+    Setup = 8
+    Confirmed = 9
 End Enum

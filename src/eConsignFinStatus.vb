@@ -10,4 +10,9 @@ Public Enum eConsignFinStatus
     PreInvoice = 4
     Invoiced = 5
     Completed = 6
+    Creditted = 7
+    Final_Rated = 8
+    ''' <summary>UpdateConsigmmentStatus leaves the financial status as it is at 99.</summary>
+    NoChange = 99
+    Statemented = 9
 End Enum

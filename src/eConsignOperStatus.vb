@@ -21,4 +21,16 @@ Public Enum eConsignOperStatus
     ContainerReturnRequired = 13
     Runsheet = 20
     WebDraft = 30
+    InTransitFull = 14
+    InTransitPartial = 15
+    Invoiced = 16
+    DocCreated = 17
+    Picked = 18
+    Despatched = 19
+    InTransit = 21
+    Created = 22
+    Required = 23
+    Completed = 24
+    NoneSet = 25
+    InCustomerStore = 26
 End Enum

@@ -8,4 +8,5 @@ Public Enum eCreditorAcctTxnAgeing
     SixtyDays = 2
     NinetyDays = 3
     OneTwentyPlusDays = 4
+    BBF = -2
 End Enum

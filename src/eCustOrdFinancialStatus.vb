@@ -10,4 +10,5 @@ Public Enum eCustOrdFinancialStatus
     Cancelled
     Processed
     NonInvoiceable
+    Cancelled_not_paid = 9
 End Enum

@@ -13,4 +13,11 @@ Public Enum eCustOrdPhysicalStatus
     ''' </summary>
     [Exception]
     Merged
+    OpenPickTickets = 13
+    Awaiting_Picking = 14
+    Unallocated = 15
+    Allocated = 16
+    Complete = 17
+    DespatchNoteCreated = 18
+    FundingConfirmed = 19
 End Enum

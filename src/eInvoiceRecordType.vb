@@ -8,4 +8,6 @@ Public Enum eInvoiceRecordType
     Quote
     ServiceInvoice
     ServiceCreditNote
+    WMS_Inventory
+    WMS_Charges
 End Enum

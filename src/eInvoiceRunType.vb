@@ -13,4 +13,5 @@ Public Enum eInvoiceRunType
     Manual_ServiceInvoice
     PurchaseCredit
     Manual_ServiceCreditNote
+    WMS_Inventory
 End Enum

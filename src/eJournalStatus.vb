@@ -6,4 +6,5 @@ Public Enum eJournalStatus
     Cancelled
     Updated
     Distributed
+    Imported = 4
 End Enum

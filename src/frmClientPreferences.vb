@@ -1,4 +1,4 @@
-Imports LANTAVIA_Enums
+Imports ICS_Enums
 Imports ManageParameters
 Imports CommonLibrary
 Imports DBConnector
@@ -455,9 +455,9 @@ Public Class frmClientPreferences
             ' Fields are built only for a non-empty result; an error is reported and builds
             ' nothing.
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     GenerateDynamicFields(dtsDataset)
             End Select
 
@@ -479,9 +479,9 @@ Public Class frmClientPreferences
             glCurrentValues.Clear()
             Dim ctlControl As Control
             Select Case _typConnection.dbcConnector.DatasetIsEmpty(dtsClientPreferences)
-                Case TrueFalseErrorType.Error_Occured
+                Case TrueFalseErrorType.Error
                     _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.False_
+                Case TrueFalseErrorType.False
                     With dtsClientPreferences.Tables(0)
                         For i As Integer = 0 To .Rows.Count - 1
 

@@ -80,7 +80,7 @@ Partial Public Class frmClientPreferencesListing
                     s = s + "SQL Isolation level Undefined"
                 Case DBConnector.EnumSQLIsolation.SQLIsolation_Committed
                     s = s + "SQL Isolation level READ UNCOMMITTED"
-                Case DBConnector.EnumSQLIsolation.SQLIsolation_Snapshopt
+                Case DBConnector.EnumSQLIsolation.SQLIsolation_Snapshot
                     s = s + "SQL Isolation level SNAPSHOT"
             End Select
             s = s & " in database "

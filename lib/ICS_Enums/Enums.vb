@@ -1,0 +1,230 @@
+''' <summary>The mode a form or an edit call runs in. Names that mean the same mode share a value.</summary>
+Public Enum enumFormOpeningMode
+    NormalMode = 0
+    Main = NormalMode
+    AddMode = 1
+    MODE_ADD = AddMode
+    New_Mode = AddMode
+    NewEntry = AddMode
+    DT_INSERT = AddMode
+    FormMode_ENTRY = AddMode
+    MODE_EDIT = 2
+    FormMode_EDIT = MODE_EDIT
+    BrouseOnly_Mode = 3
+    FormMode_VIEW = BrouseOnly_Mode
+    SelectMode = 4
+    Listbox = SelectMode
+    MultipleRecordAmmend = 5
+    StockCount = 6
+End Enum
+
+''' <summary>Page orientation of a printed grid; anything but PL_Landscape prints portrait.</summary>
+Public Enum enumPaperLayoutType
+    PL_Landscape = 1
+End Enum
+
+''' <summary>
+''' A sub-licence mode: the NumField1 of an ICS_SUB_LICENSING parameter row (only rows above 0
+''' are read). 0 is no mode.
+''' </summary>
+Public Enum ICSLicensingMode
+    NotSet = 0
+End Enum
+
+''' <summary>The kind of a menu item (clsMenuStructure).</summary>
+Public Enum enumICSMenuItemType
+    NotSet = 0
+End Enum
+
+''' <summary>The kind of a support note.</summary>
+Public Enum eSupportType
+    SupportCall = 1
+    Modification = 2
+End Enum
+
+''' <summary>
+''' A support note's status: the Numfield1 of its SUPPORT status parameter row. Open has no row of
+''' its own and is looked up as 0 (clsSupport_StatusVariables.GetStatus).
+''' </summary>
+Public Enum eSupportStatus
+    Open = 0
+    Received = 1
+    Investigation = 2
+    Specification = 3
+    Estimation = 4
+    Quoted = 5
+    Accepted = 6
+    Scheduled = 7
+    Completed = 8
+    QualityControl = 9
+    Rework = 10
+    InstalledTest = 11
+    InstalledLive = 12
+    OnHold = 13
+    Cancelled = 14
+    FollowUp = 15
+    Closed = 16
+End Enum
+
+''' <summary>A support note's financial status: the Numfield1 of its parameter row.</summary>
+Public Enum eSupportFinancialStatus
+    Entered = 0
+    Support = 1
+    Priced = 2
+    Ready_to_Invoice = 3
+    Invoiced_Completed = 4
+    Cancelled = 5
+End Enum
+
+''' <summary>SupportLine.LineType: 0 holds the estimated hours (clsSupport_Notes), 1 the actual ones.</summary>
+Public Enum eSupportLineType
+    ACTUAL = 1
+End Enum
+
+''' <summary>The failed result of DBConnector's DatasetIsEmpty (-1).</summary>
+Public Enum ErrorTrueFalse
+    ErrorFound = -1
+End Enum
+
+''' <summary>DatasetIsEmpty's answer to "is the data set empty": 1 empty, 0 holding rows.</summary>
+Public Enum TrueFalse
+    [False] = 0
+    [True] = 1
+End Enum
+
+''' <summary>The result of DBConnector's DatasetIsEmpty: -1 failed, 0 holds rows, 1 empty.</summary>
+Public Enum enumDatasetEmptyResult
+    DatabaseError = -1
+    IsNotEmpty = 0
+    IsEmpty = 1
+End Enum
+
+''' <summary>The Numfield1 of an INTERNAL_PRICING_CODE parameter row.</summary>
+Public Enum eInternalPricingCodes
+    FuelLevy = 1
+    TransportConMin = 2
+End Enum
+
+''' <summary>
+''' The Numfield1 of a CUSTOMER_ORDER_PHYSICAL_STATUS row; Merged is 11 as in DBStructure's
+''' eCustOrdPhysicalStatus, Deleted follows it.
+''' </summary>
+Public Enum enumCustomerOrderPhysicalStatus
+    Merged = 11
+    Deleted = 12
+End Enum
+
+''' <summary>Parameter names (the Param column of the PARAM table).</summary>
+Public Class enumParameters
+    Public Const CASH_RECEIPT_STATUS As String = "CASH_RECEIPT_STATUS"
+    Public Const DOCUMENT_REF_TYPE As String = "DOCUMENT_REF_TYPE"
+    Public Const INVOICE_RECORD_TYPE As String = "INVOICE_RECORD_TYPE"
+    Public Const INVOICE_STATUS As String = "INVOICE_STATUS"
+    Public Const SERVICE_CODE_TYPE As String = "SERVICE_CODE_TYPE"
+    Public Const UNIT_OF_MEASURE As String = "UNIT_OF_MEASURE"
+End Class
+
+''' <summary>Client preference group codes that hold default values.</summary>
+Public Class enumDefaultValues
+    Public Const SERVICE_CHARGES As String = "SERVICE_CHARGES"
+End Class
+
+''' <summary>The Numfield1 of a SERVICE_CODE_TYPE parameter row.</summary>
+Public Enum enumServiceCodeTypes
+    Transport = 1
+End Enum
+
+''' <summary>TaskSchedule.TaskType of the data wizard's tasks (DBStructure's eTaskType 38 and 39).</summary>
+Public Enum EnumTaskScheduleTaskTypes
+    PrintFrom_DataWizzardReportFormat = 38
+    CreateFromForm_ExportFormat = 39
+End Enum
+
+''' <summary>The Numfield1 of an MFG_JOB_STATUS parameter row (6 is the forecast status).</summary>
+Public Enum MFG_JOB_STATUS
+    Issued = 1
+    On_Job = 2
+    STARTED = 3
+    PART_ALLOCATED = 4
+    CLOSED = 5
+    Cancelled = 7
+End Enum
+
+''' <summary>
+''' The Numfield1 of a CHASSIS_STATUS parameter row, as in DBStructure's eChassisStatus
+''' (Invoice 2, InStock 3, Consignment 4).
+''' </summary>
+Public Enum ChassisStatus
+    Sold = 2
+    InStock = 3
+    OnConsignment = 4
+End Enum
+
+''' <summary>A line index that means "no line": the chassis is unlinked from its sales order line.</summary>
+Public Enum eMLConst
+    Clear = -1
+End Enum
+
+''' <summary>Which checks clsCommonFunctions' text validation makes.</summary>
+Public Enum eValStdText
+    Length = 0
+    EnforceEmpty = 1
+    EnforceNotEmpty = 2
+    EnforceEmptyAndExact = 3
+End Enum
+
+''' <summary>Which checks clsCommonFunctions.ValidateAdvText makes.</summary>
+Public Enum eValAdvText
+    EnforceEmpty = 1
+    EnforceExact = 2
+    EnforceEmptyAndExact = 3
+End Enum
+
+''' <summary>The Numfield1 of a SALES_ORDER_PHYSICAL_STATUS parameter row.</summary>
+Public Enum enumLANTAVIAStockStatus
+    Action = 1
+    Complete = 2
+    Invoiced = 3
+End Enum
+
+''' <summary>The Numfield1 of a DOCUMENT_REF_TYPE row, as in DBStructure's eDocumentReferenceType.</summary>
+Public Enum enumLANTAVIAInvoiceStatus
+    Invoice = 1
+    Journal = 2
+End Enum
+
+''' <summary>The Numfield1 of a DEBTOR_TXN_RECORD_TYPE parameter row.</summary>
+Public Enum enumLANTAVIADebTransactionType
+    Payment = 1
+End Enum
+
+''' <summary>The Numfield1 of a PURCHASE_ORDER_TYPE parameter row.</summary>
+Public Enum enumLANTAVIAOrderTypes
+    Transfer = 1
+End Enum
+
+''' <summary>The Numfield1 of a PURCHASE_ORDER_STATUS parameter row.</summary>
+Public Enum enumLANTAVIAOrderStatus
+    Released = 1
+End Enum
+
+''' <summary>The kind of a menu item, under the library's earlier name.</summary>
+Public Enum enumLANTAVIAMenuItemType
+    DataWizard = 1
+End Enum
+
+''' <summary>The Numfield1 of a JOURNAL_STATUS row; 0 is DBStructure's eJournalStatus.Entered.</summary>
+Public Enum enumLANTAVIAJournalStatus
+    Outstanding = 0
+End Enum
+
+''' <summary>Flag values and document types of the warehouse stock distribution.</summary>
+Public Class cls_ICS_Enums
+    Public Const NO As Integer = 0
+
+    ''' <summary>WMS_StockDistribution.DocumentType.</summary>
+    Public Enum DOCUMENTIDS
+        IncomingInvoiceDocumentType = 1
+        StockTakingDocumentType = 2
+    End Enum
+End Class

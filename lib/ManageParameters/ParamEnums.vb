@@ -1,0 +1,64 @@
+' Small enums the callers name under ManageParameters. Where a member names a PARAM column its
+' number is that column's number in ReturnTypes.
+
+''' <summary>The unit of an INTERVAL parameter (its enum value, NumField1).</summary>
+Public Enum eParamToReturn
+    Day = 1
+    Week = 2
+    Month = 3
+    Year = 4
+End Enum
+
+''' <summary>UOM_TYPE entries, searched for by their description.</summary>
+Public Enum UOMTypes
+    Base = 1
+    Shipment = 2
+    ProductPallets = 3
+End Enum
+
+''' <summary>The FREIGHT_TYPE flag that says an arrival is created: FlagField1.</summary>
+Public Enum ParamFlag
+    ArrivalCreated = ReturnTypes.FlagField1
+End Enum
+
+''' <summary>Record lock types by area (RECORD_LOCK_TYPE enum value, NumField1).</summary>
+Public Enum ArTypeID
+    SALESORDER = 1
+End Enum
+
+''' <summary>The enum values that the creditor invoice maps to in RECORD_LOCK_TYPE and DOCUMENT_REF_TYPE.</summary>
+Public Enum eMapping
+    Invoice = 1
+    CreditorInvoice = 2
+End Enum
+
+''' <summary>TRACKING_LOCATION entries, searched for by their description.</summary>
+Public Enum TrackingLocationTypes
+    Depot = 1
+End Enum
+
+''' <summary>A PARAM column by number.</summary>
+Public Enum lType
+    NumField2 = ReturnTypes.NumField2
+End Enum
+
+''' <summary>A yes/no value as stored (0 no, 1 yes).</summary>
+Public Enum enumYesNo
+    enumNo = 0
+    enumYes = 1
+End Enum
+
+''' <summary>Sort options: the default entry (FlagField1 set) first.</summary>
+Public Enum enumSortOptionIDs
+    SortOption_DefaultFirst = 1
+End Enum
+
+''' <summary>Document kinds (DOCUMENT_REF_TYPE enum value).</summary>
+Public Enum DocumentType
+    Invoice = 1
+End Enum
+
+''' <summary>The field a lookup returns.</summary>
+Public Enum ParamSearchReturnTypes
+    ID = ReturnTypes.ID
+End Enum

@@ -1,0 +1,9 @@
+''' <summary>
+''' PURCHASE_ORDER_TYPE values.
+''' </summary>
+Public Enum ePurchaseOrderType
+    SundryOrder = 1
+    Indent = 2
+    StockTransfer = 3
+    Consignment = 4
+End Enum

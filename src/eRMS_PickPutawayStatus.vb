@@ -1,0 +1,8 @@
+''' <summary>
+''' Status of a records-management pick or putaway.
+''' </summary>
+Public Enum eRMS_PickPutawayStatus
+    Open = 1
+    Complete = 2
+    Cancelled = 3
+End Enum

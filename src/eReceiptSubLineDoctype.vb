@@ -1,0 +1,6 @@
+''' <summary>
+''' Document a cash receipt subline pays.
+''' </summary>
+Public Enum eReceiptSubLineDoctype
+    Undefined = 0
+End Enum

@@ -1,0 +1,6 @@
+''' <summary>
+''' Status of a task action.
+''' </summary>
+Public Enum eTaskActionStatus
+    Undefined = 0
+End Enum

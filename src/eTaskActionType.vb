@@ -1,0 +1,6 @@
+''' <summary>
+''' Kind of task action.
+''' </summary>
+Public Enum eTaskActionType
+    Undefined = 0
+End Enum

@@ -1,0 +1,5 @@
+' Stands in for System.Data.SqlClient.SqlDataAdapter: fills DataSets through the stand-in's commands.
+
+Public Class StandInDataAdapter
+    Inherits DbDataAdapter
+End Class

@@ -1,0 +1,781 @@
+' Stands in for SQL Server's reading of a T-SQL batch: splits the batch into statements, reads
+' IF ... [ELSE ...] for the command to choose a branch, and rewrites, in each statement, only what
+' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM, IDENTITY columns, date parts,
+' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS and OBJECT_ID, [alias] = expression in a SELECT
+' list, + joining text). SQLite runs the result.
+
+Friend Enum TokenKind
+    Space
+    Word
+    Name
+    Text
+    Number
+    Symbol
+End Enum
+
+Friend Class Token
+    Public Kind As TokenKind
+    Public Text As String
+
+    Public Sub New(eKind As TokenKind, sText As String)
+        Kind = eKind
+        Text = sText
+    End Sub
+
+    Public Function IsWord(ParamArray asWords() As String) As Boolean
+        If Kind <> TokenKind.Word Then Return False
+        For Each s In asWords
+            If String.Equals(Text, s, StringComparison.OrdinalIgnoreCase) Then Return True
+        Next
+        Return False
+    End Function
+
+    Public Function IsSymbol(s As String) As Boolean
+        Return Kind = TokenKind.Symbol AndAlso Text = s
+    End Function
+End Class
+
+Friend Enum StatementKind
+    Sql
+    DeclareVariables
+    SetVariable
+    Ignore
+    IfElse
+End Enum
+
+''' <summary>One statement of a batch: SQL for SQLite, or a variable step the command does itself.</summary>
+Friend Class TSqlStatement
+    Public Kind As StatementKind
+    Public Sql As String
+    ''' <summary>For DECLARE and SET: each variable with the SQLite expression giving its value (Nothing: NULL).</summary>
+    Public Variables As New List(Of KeyValuePair(Of String, String))
+    ''' <summary>For IF: the statements run when the condition (Sql, a SELECT giving 1 or 0) holds, and the others.</summary>
+    Public ThenPart As New List(Of TSqlStatement)
+    Public ElsePart As New List(Of TSqlStatement)
+End Class
+
+Friend Module TSqlBatch
+
+    Private ReadOnly _StatementWords As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "EXEC", "EXECUTE",
+                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH"}
+    Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
+    Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
+    Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
+
+    ''' <summary>Reads a T-SQL batch into the statements to run, each rewritten for SQLite.</summary>
+    Public Function Parse(sBatch As String) As List(Of TSqlStatement)
+        Dim i As Integer = 0
+        Return ParseBlock(Tokenize(sBatch), i, False)
+    End Function
+
+    ''' <summary>
+    ''' Reads the statements from i to the END that closes the block (bInBlock) or to the end of the batch.
+    ''' IF, BEGIN, ELSE and END count only outside parentheses and CASE ... END.
+    ''' </summary>
+    Private Function ParseBlock(lst As List(Of Token), ByRef i As Integer, bInBlock As Boolean) As List(Of TSqlStatement)
+        Dim lstResult As New List(Of TSqlStatement)
+        Dim lstPlain As New List(Of Token)
+        Dim iDepth As Integer = 0
+        Dim iCase As Integer = 0
+        While i < lst.Count
+            Dim tok = lst(i)
+            If iDepth = 0 AndAlso iCase = 0 Then
+                If tok.IsWord("IF") Then
+                    AddStatements(lstResult, lstPlain)
+                    lstResult.Add(ParseIf(lst, i))
+                    Continue While
+                End If
+                If bInBlock AndAlso tok.IsWord("END") Then
+                    i += 1
+                    Exit While
+                End If
+            End If
+            If tok.IsSymbol("(") Then iDepth += 1
+            If tok.IsSymbol(")") Then iDepth -= 1
+            If tok.IsWord("CASE") Then iCase += 1
+            If tok.IsWord("END") AndAlso iCase > 0 Then iCase -= 1
+            lstPlain.Add(tok)
+            i += 1
+        End While
+        AddStatements(lstResult, lstPlain)
+        Return lstResult
+    End Function
+
+    Private Sub AddStatements(lstResult As List(Of TSqlStatement), lstPlain As List(Of Token))
+        For Each lstTokens In SplitStatements(lstPlain)
+            lstResult.Add(MakeStatement(lstTokens))
+        Next
+        lstPlain.Clear()
+    End Sub
+
+    ''' <summary>IF condition body [ELSE body], from the IF at i; the command evaluates the condition on SQLite.</summary>
+    Private Function ParseIf(lst As List(Of Token), ByRef i As Integer) As TSqlStatement
+        Dim st As New TSqlStatement With {.Kind = StatementKind.IfElse}
+        i += 1
+        ' The condition runs to the BEGIN or the first statement outside parentheses.
+        Dim iCondition As Integer = i
+        Dim iDepth As Integer = 0
+        While i < lst.Count
+            If lst(i).IsSymbol("(") Then iDepth += 1
+            If lst(i).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso (lst(i).IsWord("BEGIN", "IF") OrElse lst(i).IsWord(_StatementWords)) Then Exit While
+            i += 1
+        End While
+        st.Sql = "SELECT CASE WHEN " & Rewrite(lst.GetRange(iCondition, i - iCondition)) & " THEN 1 ELSE 0 END"
+        st.ThenPart = ParseBody(lst, i)
+        Dim iElse = NextSignificant(lst, i - 1)
+        If iElse >= 0 AndAlso lst(iElse).IsWord("ELSE") Then
+            i = iElse + 1
+            st.ElsePart = ParseBody(lst, i)
+        End If
+        Return st
+    End Function
+
+    ''' <summary>The body of an IF or ELSE at i: a BEGIN ... END block, another IF, or one statement.</summary>
+    Private Function ParseBody(lst As List(Of Token), ByRef i As Integer) As List(Of TSqlStatement)
+        Dim iStart = NextSignificant(lst, i - 1)
+        If iStart < 0 Then
+            i = lst.Count
+            Return New List(Of TSqlStatement)
+        End If
+        i = iStart
+        If lst(iStart).IsWord("BEGIN") Then
+            i += 1
+            Return ParseBlock(lst, i, True)
+        End If
+        If lst(iStart).IsWord("IF") Then Return New List(Of TSqlStatement) From {ParseIf(lst, i)}
+
+        ' One statement: it ends where the batch's splitting starts the next, or at ELSE, END or IF.
+        Dim iBound As Integer = lst.Count
+        Dim iDepth As Integer = 0
+        Dim iCase As Integer = 0
+        For j As Integer = iStart To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If lst(j).IsWord("CASE") Then
+                iCase += 1
+            ElseIf lst(j).IsWord("END") AndAlso iCase > 0 Then
+                iCase -= 1
+            ElseIf iDepth = 0 AndAlso iCase = 0 AndAlso lst(j).IsWord("ELSE", "END", "IF") Then
+                iBound = j
+                Exit For
+            End If
+        Next
+        Dim lstFirst = SplitStatements(lst.GetRange(iStart, iBound - iStart))(0)
+        i = lst.IndexOf(lstFirst(lstFirst.Count - 1), iStart) + 1
+        Return New List(Of TSqlStatement) From {MakeStatement(lstFirst)}
+    End Function
+
+    Public Function Tokenize(sSql As String) As List(Of Token)
+        Dim lst As New List(Of Token)
+        Dim i As Integer = 0
+        Dim n As Integer = sSql.Length
+        While i < n
+            Dim c As Char = sSql(i)
+            Dim iStart As Integer = i
+            If Char.IsWhiteSpace(c) Then
+                While i < n AndAlso Char.IsWhiteSpace(sSql(i)) : i += 1 : End While
+                lst.Add(New Token(TokenKind.Space, sSql.Substring(iStart, i - iStart)))
+            ElseIf c = "-"c AndAlso i + 1 < n AndAlso sSql(i + 1) = "-"c Then
+                While i < n AndAlso sSql(i) <> vbLf(0) : i += 1 : End While
+                lst.Add(New Token(TokenKind.Space, " "))
+            ElseIf c = "/"c AndAlso i + 1 < n AndAlso sSql(i + 1) = "*"c Then
+                Dim iEnd As Integer = sSql.IndexOf("*/", i + 2, StringComparison.Ordinal)
+                i = If(iEnd < 0, n, iEnd + 2)
+                lst.Add(New Token(TokenKind.Space, " "))
+            ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso i + 1 < n AndAlso sSql(i + 1) = "'"c) Then
+                ' N'..' is SQL Server's Unicode literal; SQLite's strings are Unicode already.
+                If c <> "'"c Then i += 1
+                Dim iQuote As Integer = i
+                i += 1
+                While i < n
+                    If sSql(i) = "'"c Then
+                        If i + 1 < n AndAlso sSql(i + 1) = "'"c Then
+                            i += 2
+                            Continue While
+                        End If
+                        i += 1
+                        Exit While
+                    End If
+                    i += 1
+                End While
+                lst.Add(New Token(TokenKind.Text, sSql.Substring(iQuote, i - iQuote)))
+            ElseIf c = "["c OrElse c = """"c Then
+                Dim cClose As Char = If(c = "["c, "]"c, """"c)
+                i += 1
+                While i < n
+                    If sSql(i) = cClose Then
+                        If i + 1 < n AndAlso sSql(i + 1) = cClose Then
+                            i += 2
+                            Continue While
+                        End If
+                        i += 1
+                        Exit While
+                    End If
+                    i += 1
+                End While
+                lst.Add(New Token(TokenKind.Name, sSql.Substring(iStart, i - iStart)))
+            ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "@"c OrElse c = "#"c Then
+                While i < n AndAlso (Char.IsLetterOrDigit(sSql(i)) OrElse "_@#$".IndexOf(sSql(i)) >= 0) : i += 1 : End While
+                lst.Add(New Token(TokenKind.Word, sSql.Substring(iStart, i - iStart)))
+            ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < n AndAlso Char.IsDigit(sSql(i + 1))) Then
+                While i < n AndAlso (Char.IsLetterOrDigit(sSql(i)) OrElse sSql(i) = "."c OrElse
+                                     ((sSql(i) = "-"c OrElse sSql(i) = "+"c) AndAlso (sSql(i - 1) = "e"c OrElse sSql(i - 1) = "E"c) AndAlso Not sSql.Substring(iStart, 2).ToLower.StartsWith("0x")))
+                    i += 1
+                End While
+                lst.Add(New Token(TokenKind.Number, sSql.Substring(iStart, i - iStart)))
+            Else
+                Dim s2 As String = If(i + 1 < n, sSql.Substring(i, 2), "")
+                If s2 = "<=" OrElse s2 = ">=" OrElse s2 = "<>" OrElse s2 = "!=" OrElse s2 = "||" Then
+                    i += 2
+                Else
+                    i += 1
+                End If
+                lst.Add(New Token(TokenKind.Symbol, sSql.Substring(iStart, i - iStart)))
+            End If
+        End While
+        Return lst
+    End Function
+
+    ''' <summary>T-SQL needs no separator between statements: a new one starts at its first keyword.</summary>
+    Public Function SplitStatements(lstTokens As List(Of Token)) As List(Of List(Of Token))
+        Dim lstResult As New List(Of List(Of Token))
+        Dim lstCurrent As New List(Of Token)
+        Dim iDepth As Integer = 0
+        Dim sFirst As String = ""
+        Dim bSeenSet As Boolean = False
+        Dim bSeenSelect As Boolean = False
+        Dim bSeenValues As Boolean = False
+        Dim tokPrev As Token = Nothing
+
+        For i As Integer = 0 To lstTokens.Count - 1
+            Dim tok = lstTokens(i)
+            If tok.IsSymbol("(") Then iDepth += 1
+            If tok.IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso tok.IsSymbol(";") Then
+                lstResult.Add(lstCurrent)
+                lstCurrent = New List(Of Token)
+                sFirst = "" : bSeenSet = False : bSeenSelect = False : bSeenValues = False : tokPrev = Nothing
+                Continue For
+            End If
+
+            If iDepth = 0 AndAlso tok.Kind = TokenKind.Word AndAlso tok.IsWord(_StatementWords) AndAlso sFirst <> "" Then
+                Dim bNew As Boolean = True
+                Dim sWord As String = tok.Text.ToUpperInvariant()
+                Select Case sWord
+                    Case "SELECT"
+                        If (sFirst = "INSERT" OrElse sFirst = "WITH") AndAlso Not bSeenSelect AndAlso Not bSeenValues Then bNew = False
+                        If tokPrev IsNot Nothing AndAlso tokPrev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT", "AS", "FOR") Then bNew = False
+                    Case "SET"
+                        If sFirst = "UPDATE" AndAlso Not bSeenSet Then bNew = False
+                    Case "UPDATE", "DELETE", "INSERT"
+                        If sFirst = "WITH" AndAlso Not bSeenSelect Then bNew = False
+                        If tokPrev IsNot Nothing AndAlso tokPrev.IsWord("ON") Then bNew = False
+                    Case "EXEC", "EXECUTE"
+                        If sFirst = "INSERT" Then bNew = False
+                    Case "WITH"
+                        bNew = IsCommonTableExpression(lstTokens, i)
+                End Select
+                If bNew Then
+                    lstResult.Add(lstCurrent)
+                    lstCurrent = New List(Of Token)
+                    sFirst = "" : bSeenSet = False : bSeenSelect = False : bSeenValues = False
+                End If
+            End If
+
+            If tok.Kind <> TokenKind.Space Then
+                If sFirst = "" Then
+                    sFirst = tok.Text.ToUpperInvariant()
+                ElseIf iDepth = 0 Then
+                    If tok.IsWord("SET") Then bSeenSet = True
+                    If tok.IsWord("VALUES") Then bSeenValues = True
+                    If tok.IsWord("SELECT", "INSERT", "UPDATE", "DELETE") Then bSeenSelect = True
+                End If
+                tokPrev = tok
+            End If
+            lstCurrent.Add(tok)
+        Next
+        lstResult.Add(lstCurrent)
+        lstResult.RemoveAll(Function(l) l.TrueForAll(Function(t) t.Kind = TokenKind.Space))
+        Return lstResult
+    End Function
+
+    Private Function IsCommonTableExpression(lstTokens As List(Of Token), iWith As Integer) As Boolean
+        Dim iName = NextSignificant(lstTokens, iWith)
+        If iName < 0 OrElse (lstTokens(iName).Kind <> TokenKind.Word AndAlso lstTokens(iName).Kind <> TokenKind.Name) Then Return False
+        Dim iAfter = NextSignificant(lstTokens, iName)
+        Return iAfter >= 0 AndAlso (lstTokens(iAfter).IsWord("AS") OrElse lstTokens(iAfter).IsSymbol("("))
+    End Function
+
+    Private Function NextSignificant(lst As List(Of Token), i As Integer) As Integer
+        For j As Integer = i + 1 To lst.Count - 1
+            If lst(j).Kind <> TokenKind.Space Then Return j
+        Next
+        Return -1
+    End Function
+
+    Private Function PrevSignificant(lst As List(Of Token), i As Integer) As Integer
+        For j As Integer = i - 1 To 0 Step -1
+            If lst(j).Kind <> TokenKind.Space Then Return j
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>Index of the ")" that closes the "(" at iOpen.</summary>
+    Private Function MatchingParen(lst As List(Of Token), iOpen As Integer) As Integer
+        Dim iDepth As Integer = 0
+        For j As Integer = iOpen To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then
+                iDepth -= 1
+                If iDepth = 0 Then Return j
+            End If
+        Next
+        Return lst.Count - 1
+    End Function
+
+    Private Function Join(lst As List(Of Token), iFrom As Integer, iTo As Integer) As String
+        Dim sb As New Text.StringBuilder
+        For j As Integer = iFrom To iTo
+            sb.Append(lst(j).Text)
+        Next
+        Return sb.ToString()
+    End Function
+
+    Private Function MakeStatement(lstTokens As List(Of Token)) As TSqlStatement
+        Dim st As New TSqlStatement
+        Dim iFirst = NextSignificant(lstTokens, -1)
+        Dim tokFirst = lstTokens(iFirst)
+
+        If tokFirst.IsWord("DECLARE") Then
+            st.Kind = StatementKind.DeclareVariables
+            ' DECLARE @a type [= value] [, @b type [= value]] ...
+            For Each lstPart In SplitTopLevel(lstTokens, iFirst + 1, lstTokens.Count - 1)
+                Dim iVar = NextSignificant(lstPart, -1)
+                If iVar < 0 Then Continue For
+                Dim sValue As String = Nothing
+                Dim iEquals = lstPart.FindIndex(Function(t) t.IsSymbol("="))
+                If iEquals >= 0 Then sValue = Rewrite(lstPart.GetRange(iEquals + 1, lstPart.Count - iEquals - 1))
+                st.Variables.Add(New KeyValuePair(Of String, String)(lstPart(iVar).Text, sValue))
+            Next
+            Return st
+        End If
+
+        If tokFirst.IsWord("SET") Then
+            Dim iVar = NextSignificant(lstTokens, iFirst)
+            If iVar >= 0 AndAlso lstTokens(iVar).Text.StartsWith("@") Then
+                st.Kind = StatementKind.SetVariable
+                Dim iEquals = NextSignificant(lstTokens, iVar)
+                st.Variables.Add(New KeyValuePair(Of String, String)(lstTokens(iVar).Text, Rewrite(lstTokens.GetRange(iEquals + 1, lstTokens.Count - iEquals - 1))))
+            Else
+                ' SET NOCOUNT ON and other session options: nothing to do on SQLite.
+                st.Kind = StatementKind.Ignore
+            End If
+            Return st
+        End If
+
+        st.Kind = StatementKind.Sql
+        st.Sql = Rewrite(lstTokens)
+        Return st
+    End Function
+
+    ''' <summary>Splits tokens iFrom..iTo at the commas outside parentheses.</summary>
+    Private Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
+        Dim lstResult As New List(Of List(Of Token))
+        Dim lstPart As New List(Of Token)
+        Dim iDepth As Integer = 0
+        For j As Integer = iFrom To iTo
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then
+                lstResult.Add(lstPart)
+                lstPart = New List(Of Token)
+            Else
+                lstPart.Add(lst(j))
+            End If
+        Next
+        lstResult.Add(lstPart)
+        Return lstResult
+    End Function
+
+    ''' <summary>Rewrites one statement's tokens into SQLite's dialect.</summary>
+    Public Function Rewrite(lstIn As List(Of Token)) As String
+        Dim lst As New List(Of Token)(lstIn)
+        Dim iFirst = NextSignificant(lst, -1)
+        Dim bCreateTable As Boolean = False
+        If iFirst >= 0 AndAlso lst(iFirst).IsWord("CREATE") Then
+            Dim iSecond = NextSignificant(lst, iFirst)
+            bCreateTable = iSecond >= 0 AndAlso lst(iSecond).IsWord("TABLE")
+        End If
+
+        Dim i As Integer = 0
+        While i < lst.Count
+            Dim tok = lst(i)
+            Dim iNext = NextSignificant(lst, i)
+            Dim bCall As Boolean = iNext >= 0 AndAlso lst(iNext).IsSymbol("(")
+
+            If tok.Kind = TokenKind.Text AndAlso _rgxIsoDate.IsMatch(tok.Text) Then
+                ' '2024-01-31T10:00:00.000': SQL Server reads it as a date; SQLite compares dates as
+                ' text, so it takes the form GETDATE and the parameters give, with a space.
+                lst(i) = New Token(TokenKind.Text, tok.Text.Replace("T", " "))
+            ElseIf tok.IsWord("@@IDENTITY") Then
+                lst(i) = New Token(TokenKind.Word, "last_insert_rowid()")
+            ElseIf tok.IsWord("@@ROWCOUNT") Then
+                lst(i) = New Token(TokenKind.Word, "changes()")
+            ElseIf tok.IsWord("SCOPE_IDENTITY") AndAlso bCall Then
+                lst(i) = New Token(TokenKind.Word, "last_insert_rowid")
+            ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
+                lst(i) = New Token(TokenKind.Word, "IFNULL")
+            ElseIf tok.IsWord("DATEADD", "DATEDIFF") AndAlso bCall Then
+                ' The date part is a bare word in T-SQL; the SQLite function takes it as text.
+                Dim iPart = NextSignificant(lst, iNext)
+                If iPart >= 0 AndAlso lst(iPart).Kind = TokenKind.Word Then lst(iPart) = New Token(TokenKind.Text, "'" & lst(iPart).Text & "'")
+            ElseIf tok.IsWord("CONVERT") AndAlso bCall Then
+                ' CONVERT(type, value [, style]): the type goes to the SQLite function as text.
+                Dim iClose = MatchingParen(lst, iNext)
+                Dim iComma = -1
+                Dim iDepth = 0
+                For j As Integer = iNext + 1 To iClose - 1
+                    If lst(j).IsSymbol("(") Then iDepth += 1
+                    If lst(j).IsSymbol(")") Then iDepth -= 1
+                    If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iComma = j : Exit For
+                Next
+                If iComma > 0 Then
+                    Dim sType = Join(lst, iNext + 1, iComma - 1).Trim()
+                    lst.RemoveRange(iNext + 1, iComma - iNext - 1)
+                    lst.Insert(iNext + 1, New Token(TokenKind.Text, "'" & sType & "'"))
+                End If
+            ElseIf tok.IsWord("CAST") AndAlso bCall Then
+                ' CAST(x AS a date type): SQLite would make a number of it; CONVERT keeps the date.
+                ' CAST('True' AS BIT): SQLite reads no 'True' as 1; CONVERT does, as SQL Server.
+                Dim iClose = MatchingParen(lst, iNext)
+                Dim iAs = -1
+                Dim iDepth = 0
+                For j As Integer = iNext + 1 To iClose - 1
+                    If lst(j).IsSymbol("(") Then iDepth += 1
+                    If lst(j).IsSymbol(")") Then iDepth -= 1
+                    If iDepth = 0 AndAlso lst(j).IsWord("AS") Then iAs = j
+                Next
+                If iAs > 0 Then
+                    Dim iType = NextSignificant(lst, iAs)
+                    If lst(iType).IsWord(_DateTypes) OrElse lst(iType).IsWord("BIT") Then
+                        Dim sType = Join(lst, iType, iClose - 1).Trim()
+                        lst.RemoveRange(iAs, iClose - iAs)
+                        lst.Insert(iNext + 1, New Token(TokenKind.Text, "'" & sType & "'"))
+                        lst.Insert(iNext + 2, New Token(TokenKind.Symbol, ","))
+                        lst(i) = New Token(TokenKind.Word, "CONVERT")
+                    End If
+                End If
+            ElseIf tok.IsSymbol("(") AndAlso iNext >= 0 AndAlso lst(iNext).IsWord("MAX") Then
+                ' VARCHAR(MAX): SQLite's type names take numbers only, and keep no length anyway.
+                Dim iClose = NextSignificant(lst, iNext)
+                Dim iPrev = PrevSignificant(lst, i)
+                If iClose >= 0 AndAlso lst(iClose).IsSymbol(")") AndAlso iPrev >= 0 AndAlso lst(iPrev).Kind = TokenKind.Word Then
+                    lst.RemoveRange(i, iClose - i + 1)
+                    Continue While
+                End If
+            ElseIf tok.IsWord("DELETE") AndAlso iNext >= 0 AndAlso Not lst(iNext).IsWord("FROM") Then
+                Dim iPrev = PrevSignificant(lst, i)
+                If iPrev < 0 OrElse Not lst(iPrev).IsWord("ON", "FOR", "AFTER") Then
+                    lst.Insert(i + 1, New Token(TokenKind.Word, " FROM"))
+                End If
+            ElseIf tok.IsWord("SELECT") Then
+                RewriteTop(lst, i)
+                RewriteAliases(lst, i)
+            ElseIf tok.IsWord("SYS") AndAlso iNext >= 0 AndAlso lst(iNext).IsSymbol(".") AndAlso
+                   NextSignificant(lst, iNext) >= 0 AndAlso lst(NextSignificant(lst, iNext)).IsWord("COLUMNS") Then
+                ' SYS.COLUMNS: each column of each table and view, read from SQLite's own catalogue.
+                lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
+                lst.Insert(i, New Token(TokenKind.Word, "(SELECT c.name AS name, m.rowid AS object_id FROM sqlite_master AS m " &
+                                                        "JOIN pragma_table_info(m.name) AS c WHERE m.type IN ('table', 'view'))"))
+            ElseIf tok.IsWord("OBJECT_ID") AndAlso bCall Then
+                ' OBJECT_ID('T'): the table's or view's row in SQLite's catalogue, as SYS.COLUMNS gives it.
+                lst.Insert(MatchingParen(lst, iNext) + 1, New Token(TokenKind.Word, " COLLATE NOCASE)"))
+                lst(i) = New Token(TokenKind.Word, "(SELECT rowid FROM sqlite_master WHERE type IN ('table', 'view') AND name = ")
+            ElseIf tok.IsWord("DEFAULT") AndAlso bCreateTable AndAlso iNext >= 0 AndAlso lst(iNext).Kind = TokenKind.Word Then
+                ' DEFAULT GETDATE(): SQLite takes an expression as a default only in parentheses.
+                Dim iParen = NextSignificant(lst, iNext)
+                If iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then
+                    lst.Insert(MatchingParen(lst, iParen) + 1, New Token(TokenKind.Symbol, ")"))
+                    lst.Insert(iNext, New Token(TokenKind.Symbol, "("))
+                End If
+            ElseIf tok.IsWord("CLUSTERED", "NONCLUSTERED") Then
+                lst(i) = New Token(TokenKind.Space, " ")
+            End If
+            i += 1
+        End While
+
+        If bCreateTable Then RewriteColumns(lst)
+        RewriteConcatenation(lst)
+        Return Join(lst, 0, lst.Count - 1)
+    End Function
+
+    Private ReadOnly _SelectListEnds As String() = {"FROM", "INTO", "WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION"}
+
+    ''' <summary>In the SELECT list from iSelect, T-SQL's "[alias] = expression" becomes "expression AS [alias]".</summary>
+    Private Sub RewriteAliases(lst As List(Of Token), iSelect As Integer)
+        Dim iItem = NextSignificant(lst, iSelect)
+        If iItem >= 0 AndAlso lst(iItem).IsWord("DISTINCT", "ALL") Then iItem = NextSignificant(lst, iItem)
+        While iItem >= 0
+            ' The item runs to the next comma outside parentheses, or to the end of the list.
+            Dim iEnd As Integer = lst.Count
+            Dim bMore As Boolean = False
+            Dim iDepth As Integer = 0
+            For j As Integer = iItem To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth < 0 OrElse (iDepth = 0 AndAlso (lst(j).IsWord(_SelectListEnds) OrElse lst(j).Text.StartsWith(" LIMIT "))) Then
+                    iEnd = j
+                    Exit For
+                End If
+                If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then
+                    iEnd = j
+                    bMore = True
+                    Exit For
+                End If
+            Next
+            ' "@v = expression" assigns a variable: not an alias.
+            Dim iEquals = NextSignificant(lst, iItem)
+            If (lst(iItem).Kind = TokenKind.Name OrElse (lst(iItem).Kind = TokenKind.Word AndAlso Not lst(iItem).Text.StartsWith("@"))) AndAlso
+               iEquals >= 0 AndAlso iEquals < iEnd AndAlso lst(iEquals).IsSymbol("=") Then
+                lst.Insert(iEnd, New Token(TokenKind.Word, " AS " & lst(iItem).Text & " "))
+                lst(iItem) = New Token(TokenKind.Space, " ")
+                lst(iEquals) = New Token(TokenKind.Space, " ")
+                iEnd += 1
+            End If
+            If Not bMore Then Exit Sub
+            iItem = NextSignificant(lst, iEnd)
+        End While
+    End Sub
+
+    ''' <summary>Words that end a term of an expression rather than name a column.</summary>
+    Private ReadOnly _NotTerms As String() = {"SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "WHEN", "THEN", "ELSE", "CASE", "END",
+                                              "AS", "ON", "IS", "IN", "LIKE", "BETWEEN", "SET", "VALUES", "BY", "ORDER", "GROUP",
+                                              "HAVING", "EXISTS", "DISTINCT", "TOP", "INTO", "UNION", "ALL", "JOIN", "LEFT", "RIGHT",
+                                              "INNER", "OUTER", "CROSS", "RETURN", "IF", "BEGIN", "PRINT", "ESCAPE", "WITH",
+                                              "UPDATE", "INSERT", "DELETE", "DECLARE", "COLLATE"}
+    Private ReadOnly _Arithmetic As String() = {"+", "-", "*", "/", "%", "&", "|", "^", "~"}
+
+    ''' <summary>
+    ''' T-SQL joins text with +, SQLite with ||. A chain of terms joined by + alone is text for certain when
+    ''' one term is a text literal that SQL Server can't read as a number or a date (else SQL Server fails):
+    ''' only such chains take ||. Any other +, numeric or unsure, stays.
+    ''' </summary>
+    Private Sub RewriteConcatenation(lst As List(Of Token))
+        Dim i As Integer = 0
+        While i < lst.Count
+            If Not lst(i).IsSymbol("+") Then
+                i += 1
+                Continue While
+            End If
+            Dim lstPlus As New List(Of Integer)
+            Dim bText As Boolean = False
+            Dim bChain As Boolean = True
+            Dim iLast As Integer = i
+            Dim iLeft = TermStart(lst, PrevSignificant(lst, i))
+            If iLeft < 0 Then
+                bChain = False
+            Else
+                Dim iBefore = PrevSignificant(lst, iLeft)
+                If iBefore >= 0 AndAlso lst(iBefore).Kind = TokenKind.Symbol AndAlso Array.IndexOf(_Arithmetic, lst(iBefore).Text) >= 0 Then bChain = False
+                If IsTextForCertain(lst(iLeft), PrevSignificant(lst, i) - iLeft) Then bText = True
+            End If
+            Dim iPlus As Integer = i
+            While bChain
+                lstPlus.Add(iPlus)
+                Dim iTerm = NextSignificant(lst, iPlus)
+                Dim iTermEnd = TermEnd(lst, iTerm)
+                If iTermEnd < 0 Then
+                    bChain = False
+                    Exit While
+                End If
+                If IsTextForCertain(lst(iTerm), iTermEnd - iTerm) Then bText = True
+                iLast = iTermEnd
+                Dim iAfter = NextSignificant(lst, iTermEnd)
+                If iAfter >= 0 AndAlso lst(iAfter).IsSymbol("+") Then
+                    iPlus = iAfter
+                    Continue While
+                End If
+                If iAfter >= 0 AndAlso lst(iAfter).Kind = TokenKind.Symbol AndAlso Array.IndexOf(_Arithmetic, lst(iAfter).Text) >= 0 Then bChain = False
+                Exit While
+            End While
+            If bChain AndAlso bText Then
+                For Each j In lstPlus
+                    lst(j) = New Token(TokenKind.Symbol, "||")
+                Next
+            End If
+            i = Math.Max(iLast, i) + 1
+        End While
+    End Sub
+
+    ''' <summary>True for a lone text literal (iSpan 0) that SQL Server would read neither as a number nor as a date.</summary>
+    Private Function IsTextForCertain(tok As Token, iSpan As Integer) As Boolean
+        If iSpan <> 0 OrElse tok.Kind <> TokenKind.Text Then Return False
+        Dim sValue As String = tok.Text.Substring(1, tok.Text.Length - 2).Replace("''", "'").Trim()
+        Dim dbl As Double
+        Dim dte As DateTime
+        Return sValue <> "" AndAlso
+               Not Double.TryParse(sValue, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, dbl) AndAlso
+               Not DateTime.TryParse(sValue, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dte)
+    End Function
+
+    ''' <summary>The first token of the term that ends at iEnd, or -1 where it is no plain term.</summary>
+    Private Function TermStart(lst As List(Of Token), iEnd As Integer) As Integer
+        If iEnd < 0 Then Return -1
+        Dim tok = lst(iEnd)
+        If tok.Kind = TokenKind.Text OrElse tok.Kind = TokenKind.Number Then Return iEnd
+        If tok.IsWord("END") Then
+            Dim iNested As Integer = 0
+            For j As Integer = iEnd To 0 Step -1
+                If lst(j).IsWord("END") Then iNested += 1
+                If lst(j).IsWord("CASE") Then
+                    iNested -= 1
+                    If iNested = 0 Then Return j
+                End If
+            Next
+            Return -1
+        End If
+        Dim iStart As Integer
+        If tok.IsSymbol(")") Then
+            Dim iDepth As Integer = 0
+            iStart = -1
+            For j As Integer = iEnd To 0 Step -1
+                If lst(j).IsSymbol(")") Then iDepth += 1
+                If lst(j).IsSymbol("(") Then
+                    iDepth -= 1
+                    If iDepth = 0 Then iStart = j : Exit For
+                End If
+            Next
+            If iStart < 0 Then Return -1
+            ' A function's name before its parentheses.
+            Dim iName = PrevSignificant(lst, iStart)
+            If iName < 0 OrElse lst(iName).Kind <> TokenKind.Word OrElse lst(iName).IsWord(_NotTerms) Then Return iStart
+            iStart = iName
+        ElseIf tok.Kind = TokenKind.Name OrElse (tok.Kind = TokenKind.Word AndAlso Not tok.IsWord(_NotTerms)) Then
+            iStart = iEnd
+        Else
+            Return -1
+        End If
+        ' table.column, schema.function
+        While True
+            Dim iDot = PrevSignificant(lst, iStart)
+            If iDot < 0 OrElse Not lst(iDot).IsSymbol(".") Then Exit While
+            Dim iPart = PrevSignificant(lst, iDot)
+            If iPart < 0 OrElse (lst(iPart).Kind <> TokenKind.Name AndAlso lst(iPart).Kind <> TokenKind.Word) Then Return -1
+            iStart = iPart
+        End While
+        Return iStart
+    End Function
+
+    ''' <summary>The last token of the term that starts at iStart, or -1 where it is no plain term.</summary>
+    Private Function TermEnd(lst As List(Of Token), iStart As Integer) As Integer
+        If iStart < 0 Then Return -1
+        Dim tok = lst(iStart)
+        If tok.Kind = TokenKind.Text OrElse tok.Kind = TokenKind.Number Then Return iStart
+        If tok.IsSymbol("(") Then Return MatchingParen(lst, iStart)
+        If tok.IsWord("CASE") Then
+            Dim iNested As Integer = 0
+            For j As Integer = iStart To lst.Count - 1
+                If lst(j).IsWord("CASE") Then iNested += 1
+                If lst(j).IsWord("END") Then
+                    iNested -= 1
+                    If iNested = 0 Then Return j
+                End If
+            Next
+            Return -1
+        End If
+        If tok.Kind <> TokenKind.Name AndAlso (tok.Kind <> TokenKind.Word OrElse tok.IsWord(_NotTerms)) Then Return -1
+        Dim iEnd As Integer = iStart
+        While True
+            Dim iDot = NextSignificant(lst, iEnd)
+            If iDot < 0 OrElse Not lst(iDot).IsSymbol(".") Then Exit While
+            Dim iPart = NextSignificant(lst, iDot)
+            If iPart < 0 OrElse (lst(iPart).Kind <> TokenKind.Name AndAlso lst(iPart).Kind <> TokenKind.Word) Then Return -1
+            iEnd = iPart
+        End While
+        Dim iParen = NextSignificant(lst, iEnd)
+        If lst(iEnd).Kind = TokenKind.Word AndAlso iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then iEnd = MatchingParen(lst, iParen)
+        Return iEnd
+    End Function
+
+    ''' <summary>SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n, at the end of that SELECT.</summary>
+    Private Sub RewriteTop(lst As List(Of Token), iSelect As Integer)
+        Dim iTop = NextSignificant(lst, iSelect)
+        If iTop >= 0 AndAlso lst(iTop).IsWord("DISTINCT", "ALL") Then iTop = NextSignificant(lst, iTop)
+        If iTop < 0 OrElse Not lst(iTop).IsWord("TOP") Then Exit Sub
+        Dim iCount = NextSignificant(lst, iTop)
+        Dim iCountEnd As Integer = If(lst(iCount).IsSymbol("("), MatchingParen(lst, iCount), iCount)
+        Dim sLimit As String = " LIMIT " & Join(lst, iCount, iCountEnd) & " "
+
+        ' The SELECT ends at the ")" that closes its parentheses, or at the statement's end.
+        Dim iEnd As Integer = lst.Count
+        Dim iDepth As Integer = 0
+        For j As Integer = iCountEnd + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then
+                iDepth -= 1
+                If iDepth < 0 Then iEnd = j : Exit For
+            End If
+        Next
+        lst.Insert(iEnd, New Token(TokenKind.Word, sLimit))
+        For j As Integer = iTop To iCountEnd
+            lst(j) = New Token(TokenKind.Space, " ")
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' In CREATE TABLE: an IDENTITY column becomes SQLite's INTEGER PRIMARY KEY AUTOINCREMENT, and text
+    ''' columns compare without case, as under SQL Server's default collation.
+    ''' </summary>
+    Private Sub RewriteColumns(lst As List(Of Token))
+        Dim iOpen = lst.FindIndex(Function(t) t.IsSymbol("("))
+        If iOpen < 0 Then Exit Sub
+        Dim iClose = MatchingParen(lst, iOpen)
+
+        ' Column definitions start after the "(" and after each comma outside inner parentheses.
+        Dim lstStarts As New List(Of Integer) From {iOpen}
+        Dim iDepth As Integer = 0
+        For j As Integer = iOpen + 1 To iClose - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then lstStarts.Add(j)
+        Next
+
+        ' From the last column back, so that inserted tokens leave earlier indexes alone.
+        For k As Integer = lstStarts.Count - 1 To 0 Step -1
+            Dim iEnd As Integer = If(k = lstStarts.Count - 1, iClose, lstStarts(k + 1))
+            Dim iName = NextSignificant(lst, lstStarts(k))
+            If iName < 0 OrElse iName >= iEnd OrElse lst(iName).IsWord("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK", "INDEX") Then Continue For
+            Dim iType = NextSignificant(lst, iName)
+            If iType < 0 OrElse iType >= iEnd Then Continue For
+            Dim iTypeEnd = iType
+            Dim iAfter = NextSignificant(lst, iType)
+            If iAfter >= 0 AndAlso iAfter < iEnd AndAlso lst(iAfter).IsSymbol("(") Then iTypeEnd = MatchingParen(lst, iAfter)
+
+            Dim iIdentity As Integer = -1
+            Dim iKey As Integer = -1
+            For j As Integer = iTypeEnd + 1 To iEnd - 1
+                If lst(j).IsWord("IDENTITY") Then iIdentity = j
+                If lst(j).IsWord("KEY") AndAlso lst(PrevSignificant(lst, j)).IsWord("PRIMARY") Then iKey = j
+            Next
+
+            If iIdentity >= 0 Then
+                Dim iIdentityEnd = iIdentity
+                Dim iParen = NextSignificant(lst, iIdentity)
+                If iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then iIdentityEnd = MatchingParen(lst, iParen)
+                If iKey >= 0 Then
+                    lst.Insert(iKey + 1, New Token(TokenKind.Word, " AUTOINCREMENT"))
+                    lst.RemoveRange(iIdentity, iIdentityEnd - iIdentity + 1)
+                Else
+                    lst.RemoveRange(iIdentity, iIdentityEnd - iIdentity + 1)
+                    lst.Insert(iIdentity, New Token(TokenKind.Word, "PRIMARY KEY AUTOINCREMENT"))
+                End If
+                lst.RemoveRange(iType, iTypeEnd - iType + 1)
+                lst.Insert(iType, New Token(TokenKind.Word, "INTEGER"))
+            ElseIf lst(iType).IsWord(_TextTypes) Then
+                lst.Insert(iTypeEnd + 1, New Token(TokenKind.Word, " COLLATE NOCASE"))
+            End If
+        Next
+    End Sub
+
+End Module

@@ -1,0 +1,177 @@
+' Stands in for SQL Server's built-in functions that SQLite lacks (GETDATE, SYSDATETIMEOFFSET, DATEADD,
+' DATEDIFF, LEN, CONVERT), added to SQLite as functions of the same name. Dates travel as ISO text, as SQLite keeps them.
+Imports System.Globalization
+
+Friend Module TSqlDates
+    Public Const DateFormat As String = "yyyy-MM-dd HH:mm:ss.fff"
+
+    ''' <summary>A SQLite value as a date: ISO or other invariant text, or SQL Server's day number after 1900-01-01.</summary>
+    Public Function ToDate(oValue As Object, Optional iStyle As Integer = 0) As DateTime
+        If TypeOf oValue Is DateTime Then Return CType(oValue, DateTime)
+        If TypeOf oValue Is Long OrElse TypeOf oValue Is Double OrElse TypeOf oValue Is Integer Then
+            Return New DateTime(1900, 1, 1).AddDays(Convert.ToDouble(oValue))
+        End If
+        Dim sValue As String = Convert.ToString(oValue, CultureInfo.InvariantCulture).Trim()
+        Select Case iStyle
+            Case 103 : Return DateTime.ParseExact(sValue.Split(" "c)(0), {"dd/MM/yyyy", "d/M/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None)
+            Case 101 : Return DateTime.ParseExact(sValue.Split(" "c)(0), {"MM/dd/yyyy", "M/d/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None)
+            Case 112 : Return DateTime.ParseExact(sValue, "yyyyMMdd", CultureInfo.InvariantCulture)
+        End Select
+        Dim dto As DateTimeOffset
+        If sValue.Length > 19 AndAlso (sValue.Contains("+") OrElse sValue.LastIndexOf("-"c) > 10) AndAlso
+           DateTimeOffset.TryParse(sValue, CultureInfo.InvariantCulture, DateTimeStyles.None, dto) Then
+            Return dto.DateTime
+        End If
+        Return DateTime.Parse(sValue, CultureInfo.InvariantCulture)
+    End Function
+
+    Public Function IsNull(oValue As Object) As Boolean
+        Return oValue Is Nothing OrElse TypeOf oValue Is DBNull
+    End Function
+End Module
+
+<SqliteFunction(Name:="GETDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
+Public Class TSqlGetDate
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        Return DateTime.Now.ToString(DateFormat, CultureInfo.InvariantCulture)
+    End Function
+End Class
+
+<SqliteFunction(Name:="SYSDATETIMEOFFSET", Arguments:=0, FuncType:=FunctionType.Scalar)>
+Public Class TSqlSysDateTimeOffset
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        Return DateTimeOffset.Now.ToString("yyyy-MM-dd HH:mm:ss.fff zzz", CultureInfo.InvariantCulture)
+    End Function
+End Class
+
+<SqliteFunction(Name:="LEN", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlLen
+    Inherits SqliteFunction
+    ''' <summary>T-SQL's LEN leaves trailing blanks out.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(0)) Then Return DBNull.Value
+        Return CLng(Convert.ToString(args(0), CultureInfo.InvariantCulture).TrimEnd(" "c).Length)
+    End Function
+End Class
+
+<SqliteFunction(Name:="DATEADD", Arguments:=3, FuncType:=FunctionType.Scalar)>
+Public Class TSqlDateAdd
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(1)) OrElse IsNull(args(2)) Then Return DBNull.Value
+        Dim iNumber As Long = CLng(Math.Truncate(Convert.ToDouble(args(1), CultureInfo.InvariantCulture)))
+        Dim dte As DateTime = ToDate(args(2))
+        Select Case Convert.ToString(args(0)).ToLowerInvariant()
+            Case "year", "yy", "yyyy" : dte = dte.AddYears(CInt(iNumber))
+            Case "quarter", "qq", "q" : dte = dte.AddMonths(CInt(iNumber * 3))
+            Case "month", "mm", "m" : dte = dte.AddMonths(CInt(iNumber))
+            Case "dayofyear", "dy", "y", "day", "dd", "d", "weekday", "dw", "w" : dte = dte.AddDays(iNumber)
+            Case "week", "wk", "ww" : dte = dte.AddDays(iNumber * 7)
+            Case "hour", "hh" : dte = dte.AddHours(iNumber)
+            Case "minute", "mi", "n" : dte = dte.AddMinutes(iNumber)
+            Case "second", "ss", "s" : dte = dte.AddSeconds(iNumber)
+            Case "millisecond", "ms" : dte = dte.AddMilliseconds(iNumber)
+            Case Else : Throw New ArgumentException("DATEADD: unknown date part " & Convert.ToString(args(0)))
+        End Select
+        Return dte.ToString(DateFormat, CultureInfo.InvariantCulture)
+    End Function
+End Class
+
+<SqliteFunction(Name:="DATEDIFF", Arguments:=3, FuncType:=FunctionType.Scalar)>
+Public Class TSqlDateDiff
+    Inherits SqliteFunction
+    ''' <summary>Counts the date-part boundaries crossed between the two dates, as T-SQL does.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(1)) OrElse IsNull(args(2)) Then Return DBNull.Value
+        Dim dteStart As DateTime = ToDate(args(1))
+        Dim dteEnd As DateTime = ToDate(args(2))
+        Select Case Convert.ToString(args(0)).ToLowerInvariant()
+            Case "year", "yy", "yyyy" : Return CLng(dteEnd.Year - dteStart.Year)
+            Case "quarter", "qq", "q" : Return CLng((dteEnd.Year - dteStart.Year) * 4 + (dteEnd.Month - 1) \ 3 - (dteStart.Month - 1) \ 3)
+            Case "month", "mm", "m" : Return CLng((dteEnd.Year - dteStart.Year) * 12 + dteEnd.Month - dteStart.Month)
+            Case "dayofyear", "dy", "y", "day", "dd", "d", "weekday", "dw", "w" : Return CLng((dteEnd.Date - dteStart.Date).TotalDays)
+            Case "week", "wk", "ww" : Return CLng((dteEnd.Date.AddDays(-dteEnd.DayOfWeek) - dteStart.Date.AddDays(-dteStart.DayOfWeek)).TotalDays / 7)
+            Case "hour", "hh" : Return CLng((Truncate(dteEnd, TimeSpan.TicksPerHour) - Truncate(dteStart, TimeSpan.TicksPerHour)) \ TimeSpan.TicksPerHour)
+            Case "minute", "mi", "n" : Return CLng((Truncate(dteEnd, TimeSpan.TicksPerMinute) - Truncate(dteStart, TimeSpan.TicksPerMinute)) \ TimeSpan.TicksPerMinute)
+            Case "second", "ss", "s" : Return CLng((Truncate(dteEnd, TimeSpan.TicksPerSecond) - Truncate(dteStart, TimeSpan.TicksPerSecond)) \ TimeSpan.TicksPerSecond)
+            Case "millisecond", "ms" : Return CLng((Truncate(dteEnd, TimeSpan.TicksPerMillisecond) - Truncate(dteStart, TimeSpan.TicksPerMillisecond)) \ TimeSpan.TicksPerMillisecond)
+            Case Else : Throw New ArgumentException("DATEDIFF: unknown date part " & Convert.ToString(args(0)))
+        End Select
+    End Function
+
+    Private Shared Function Truncate(dte As DateTime, lTicks As Long) As Long
+        Return dte.Ticks - dte.Ticks Mod lTicks
+    End Function
+End Class
+
+<SqliteFunction(Name:="CONVERT", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlConvert
+    Inherits SqliteFunction
+    ''' <summary>CONVERT(type, value [, style]); the rewriting of the batch passes the type as text.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        Dim oValue As Object = args(1)
+        If IsNull(oValue) Then Return DBNull.Value
+        Dim iStyle As Integer = If(args.Length > 2 AndAlso Not IsNull(args(2)), Convert.ToInt32(args(2)), 0)
+        Dim sType As String = Convert.ToString(args(0)).Replace("[", "").Replace("]", "").Trim().ToLowerInvariant()
+        Dim iLength As Integer = -1
+        Dim iParen As Integer = sType.IndexOf("("c)
+        Dim sArgs As String = ""
+        If iParen > 0 Then
+            sArgs = sType.Substring(iParen + 1).TrimEnd(")"c)
+            sType = sType.Substring(0, iParen).Trim()
+            Integer.TryParse(sArgs.Split(","c)(0), iLength)
+        End If
+
+        Select Case sType
+            Case "varchar", "nvarchar", "char", "nchar", "text", "ntext"
+                Dim sResult As String
+                Dim sFormat As String = DateStyleFormat(iStyle)
+                If sFormat IsNot Nothing AndAlso Not TypeOf oValue Is Long AndAlso Not TypeOf oValue Is Double Then
+                    sResult = ToDate(oValue).ToString(sFormat, CultureInfo.InvariantCulture)
+                Else
+                    sResult = Convert.ToString(oValue, CultureInfo.InvariantCulture)
+                End If
+                If iLength > 0 AndAlso sResult.Length > iLength Then sResult = sResult.Substring(0, iLength)
+                Return sResult
+            Case "int", "bigint", "smallint", "tinyint"
+                If TypeOf oValue Is Double Then Return CLng(Math.Truncate(CDbl(oValue)))
+                Return Long.Parse(Convert.ToString(oValue, CultureInfo.InvariantCulture).Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture)
+            Case "bit"
+                Return If(Convert.ToString(oValue, CultureInfo.InvariantCulture).Trim().ToLowerInvariant() = "true" OrElse
+                          (IsNumeric(oValue) AndAlso Convert.ToDouble(oValue, CultureInfo.InvariantCulture) <> 0), 1L, 0L)
+            Case "decimal", "numeric", "money", "smallmoney", "float", "real"
+                Dim dbl As Double = Convert.ToDouble(oValue, CultureInfo.InvariantCulture)
+                Dim iScale As Integer
+                If sArgs.Contains(",") AndAlso Integer.TryParse(sArgs.Split(","c)(1), iScale) Then dbl = Math.Round(dbl, iScale, MidpointRounding.AwayFromZero)
+                If sType = "money" OrElse sType = "smallmoney" Then dbl = Math.Round(dbl, 4, MidpointRounding.AwayFromZero)
+                Return dbl
+            Case "datetime", "datetime2", "smalldatetime"
+                Return ToDate(oValue, iStyle).ToString(DateFormat, CultureInfo.InvariantCulture)
+            Case "date"
+                Return ToDate(oValue, iStyle).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+            Case "datetimeoffset"
+                Dim dto As DateTimeOffset = DateTimeOffset.Parse(Convert.ToString(oValue, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture)
+                Return dto.ToString("yyyy-MM-dd HH:mm:ss.fff zzz", CultureInfo.InvariantCulture)
+            Case Else
+                Return oValue
+        End Select
+    End Function
+
+    Private Shared Function DateStyleFormat(iStyle As Integer) As String
+        Select Case iStyle
+            Case 101 : Return "MM/dd/yyyy"
+            Case 103 : Return "dd/MM/yyyy"
+            Case 104 : Return "dd.MM.yyyy"
+            Case 105 : Return "dd-MM-yyyy"
+            Case 108 : Return "HH:mm:ss"
+            Case 112 : Return "yyyyMMdd"
+            Case 120, 20 : Return "yyyy-MM-dd HH:mm:ss"
+            Case 121, 21 : Return "yyyy-MM-dd HH:mm:ss.fff"
+            Case 23 : Return "yyyy-MM-dd"
+            Case 126 : Return "yyyy-MM-ddTHH:mm:ss.fff"
+            Case Else : Return Nothing
+        End Select
+    End Function
+End Class
