@@ -304,3 +304,42 @@ CREATE TABLE [GridInfo] (
     [Search_IsDefault] INT NOT NULL DEFAULT 0
 )
 GO
+CREATE TABLE [PurchaseCredit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditNo] NVARCHAR(50) NULL,
+    [Charged] INT NOT NULL DEFAULT 0,
+    [ChargedID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(100) NULL,
+    [CreditDate] DATETIME NULL,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [RequestPrinted] INT NOT NULL DEFAULT 0,
+    [PickingSlipPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDocketPrinted] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The parameters every job reads: the Yes/No list (NumField1 holds YesNoType), the client
+-- preference groups and the preference fields that the jobs ask for.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('YESNO', 'N', 'No', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('YESNO', 'Y', 'Yes', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'ADDRESS', 'Address')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'DO_NOT_AUTOMATICALLY_GEOCODE', 'Do not geocode addresses when they are saved')
+GO
+-- Number and date formats by name ([FormatType]), with each language's format string ([Format]).
+CREATE TABLE [FormatType] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(100) NOT NULL
+)
+GO
+CREATE TABLE [Format] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormatTypeID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [FormatString] NVARCHAR(100) NULL
+)
+GO

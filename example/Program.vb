@@ -27,6 +27,11 @@ Module Program
         Dim typConnection As clsConnectionVars = clsCommonFunctions.InitialiseConnectionVar(chlHandler, dbcConnector, New Multilingual.Processor, prmParameters)
         Mod_GlobalVariables.Initialise(typConnection)
 
+        ' This machine has no geocoder: the ADDRESS preference that saves addresses without one.
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
+        dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
+                             New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}})
+
         ' The job: save an address, then read it back by its ID.
         Dim typAddress As New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
         Dim lAddressID As Long = clsAddress.SaveAddress(typAddress, typConnection)

@@ -74,15 +74,15 @@ Public Class clsImageSize
             ' The IMAGE_FORMAT parameter ID found here is compared directly with eImageCodecs,
             ' so those IDs must equal the enum values.
             Select Case CInt(typConnection.prmParameters.GetParamID("IMAGE_FORMAT", SearchParam_Types.NumField1, CStr(typParam.NumField4), SearchParam_SortByTypes.NumField4))
-                Case eImageCodecs.bmp
+                Case eImageFormat.bmp
                     typImageSize.Format = Imaging.ImageFormat.Bmp
-                Case eImageCodecs.gif
+                Case eImageFormat.gif
                     typImageSize.Format = Imaging.ImageFormat.Gif
-                Case eImageCodecs.jpeg
+                Case eImageFormat.jpeg
                     typImageSize.Format = Imaging.ImageFormat.Jpeg
-                Case eImageCodecs.png
+                Case eImageFormat.png
                     typImageSize.Format = Imaging.ImageFormat.Png
-                Case eImageCodecs.tiff
+                Case eImageFormat.tiff
                     typImageSize.Format = Imaging.ImageFormat.Tiff
             End Select
             typImageSize.CompressionRatio = typParam.NumField5

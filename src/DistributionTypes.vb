@@ -51,7 +51,7 @@ Public Class clsDistributions_CreditorInvoice
 
             lJournalHeaderID = 0
             lDocumentTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                    ManageParameters.SearchParam_Types.NumField1, CType(8, enumCM_Label),
+                                    ManageParameters.SearchParam_Types.NumField1, CType(8, eDocumentReferenceType),
                                     ManageParameters.SearchParam_SortByTypes.ID)
 
             GenerateDistributions = typConnection.dbcConnector.BeginTransaction()
@@ -198,17 +198,17 @@ Public Class clsDistributions_CreditorInvoice
             End If
 
             lJournlTypeID = typConnection.prmParameters.GetParamID("JOURNAL_TYPE",
-                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(8, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(8, eJournalType),
                                                                                     ManageParameters.SearchParam_SortByTypes.ID)
             If lJournlTypeID < 1 Then Return typJournal
 
             lJournlDocTypeID = typConnection.prmParameters.GetParamID("JOURNAL_TYPE",
-                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(13, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(13, eJournalType),
                                                                                     ManageParameters.SearchParam_SortByTypes.ID)
             If lJournlDocTypeID < 1 Then Return typJournal
 
             lJournalReviewProcessStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS",
-                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(1, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(1, eJournalReviewProcessStatus),
                                                                                     ManageParameters.SearchParam_SortByTypes.ID)
             If lJournalReviewProcessStatusID < 1 Then Return typJournal
 
@@ -411,7 +411,7 @@ Public Class clsDistributions_CreditorJournal
             ' The document type is looked up before the transaction. Each detail line carries
             ' it so that CancelJournal can find the source journals again.
             lDocumentTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                    ManageParameters.SearchParam_Types.NumField1, CType(11, enumCM_Label),
+                                    ManageParameters.SearchParam_Types.NumField1, CType(11, eDocumentReferenceType),
                                     ManageParameters.SearchParam_SortByTypes.ID)
 
             ' The header is built after BeginTransaction, but its result is checked only when
@@ -543,13 +543,13 @@ Public Class clsDistributions_CreditorJournal
             End If
 
             lJournlTypeID = typConnection.prmParameters.GetParamID("JOURNAL_TYPE",
-                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(9, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(9, eJournalType),
                                                                                     ManageParameters.SearchParam_SortByTypes.ID)
 
             If lJournlTypeID < 1 Then Return typHeader
 
             lJournalReviewProcessStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS",
-                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(1, enumCM_Label),
+                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(1, eJournalReviewProcessStatus),
                                                                                     ManageParameters.SearchParam_SortByTypes.ID)
             If lJournalReviewProcessStatusID < 1 Then Return typHeader
 

@@ -224,7 +224,7 @@ Public Class clsConsignmentPrint
             End If
 
             If sFileName <> "" Then
-                prtDoc.PrintToPDF(sPrintingFormat, dtsPrintData, , hshAssocArrayList, sFileName)
+                prtDoc.PrintToPDF(sPrintingFormat, dtsPrintData, Nothing, hshAssocArrayList, sFileName)
             ElseIf Not (pstSettings Is Nothing) Then
                 prtDoc.PrintToPrinter(sPrintingFormat, dtsPrintData, _
                                                hshAssocArrayList, pstSettings)

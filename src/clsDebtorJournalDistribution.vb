@@ -271,6 +271,93 @@ Partial Public Class clsDebtorJournalDistribution
         Return dtvDataView
     End Function
     
+    ''' <summary>
+    ''' Builds the list query of one journal's distribution lines, with the location code and the
+    ''' account number and name for display. With bExcludeTradeDebtor set, the lines on the trade
+    ''' debtors account (the foreign one and the rounding account for a foreign currency, else the
+    ''' home one and, when the DEBTOR default TRADEDEBTOR_BY_CUSTGROUP is Yes, the customer group's)
+    ''' are left out; the accounts come from the client's general ledger (gcsiClient). If a lookup
+    ''' fails or gives an ID below 1, "" is returned instead of SQL.
+    ''' </summary>
+    Public Shared Function GetSQL_FMS_DebtorJournalDist(ByVal typDebtorJournal As cls_FMS_DebtorJournal, ByVal bExcludeTradeDebtor As Boolean, ByVal gcsiClient As Object, ByVal typConnection As clsConnectionVars) As String
+        Dim strSQL As String = ""
+        Dim lDebtorsGLLocationID As Long
+        Dim lDebtorsGLAccountID As Long
+        Dim lDebtorsGLLocationID_ByCustGroup As Long
+        Dim lDebtorsGLAccountID_ByCustGroup As Long
+        Dim lDebtorsGLLocationID_Rounding As Long
+        Dim lDebtorsGLAccountID_Rounding As Long
+        Try
+            If bExcludeTradeDebtor Then
+                Dim lOperCurrencyID As Long = clsCompanyInfo.GetCompanyInfo(typConnection).OperCurrencyID
+                If typDebtorJournal.CurrencyID > 0 And typDebtorJournal.CurrencyID <> lOperCurrencyID Then
+                    If Not gcsiClient.GeneralLedger.SetForeignTradeDebtors_GLAccountID_GLLocationID(typDebtorJournal.CurrencyID, lDebtorsGLAccountID, lDebtorsGLLocationID) Then
+                        Return strSQL
+                    End If
+                    If Not gcsiClient.GeneralLedger.SetForeignCurrencyRounding_GLAccountID_GLLocationID(lDebtorsGLAccountID_Rounding, lDebtorsGLLocationID_Rounding) Then
+                        Return strSQL
+                    End If
+                Else
+                    If Not gcsiClient.GeneralLedger.SetTradeDebtors_GLAccountID_GLLocationID(lDebtorsGLAccountID, lDebtorsGLLocationID) Then
+                        Return strSQL
+                    End If
+                End If
+                If lDebtorsGLLocationID < 1 Then
+                    typConnection.chlHandler.MLMsg_Handler("TradeDebtorAccount_1", MsgBoxStyle.Exclamation)
+                    Return strSQL
+                End If
+                If lDebtorsGLAccountID < 1 Then
+                    typConnection.chlHandler.MLMsg_Handler("TradeDebtorAccount_2", MsgBoxStyle.Exclamation)
+                    Return strSQL
+                End If
+                If typDebtorJournal.CurrencyID < 1 Or typDebtorJournal.CurrencyID = lOperCurrencyID Then
+                    If _typDebtorDefaults Is Nothing Then _typDebtorDefaults = New clsDefaultValueVar(typConnection, "DEBTOR")
+                    If Val(_typDebtorDefaults.GetValue("TRADEDEBTOR_BY_CUSTGROUP", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
+                        gcsiClient.GeneralLedger.SetTradeDebtors_ByCustGroup(GetCustomerGroup(typDebtorJournal.ID, typConnection), lDebtorsGLAccountID_ByCustGroup, lDebtorsGLLocationID_ByCustGroup)
+                    End If
+                End If
+            End If
+
+            strSQL = " SELECT * FROM ("
+            strSQL &= " SELECT "
+            strSQL &= "  [FMS_DebtorJournalDist].[ID] "
+            strSQL &= ", [FMS_DebtorJournalDist].[DebtorJournalID] "
+            strSQL &= ", [FMS_DebtorJournalDist].[GL_AccountID] "
+            strSQL &= ", [FMS_DebtorJournalDist].[GL_LocationID] "
+            strSQL &= ", [FMS_DebtorJournalDist].[Description] "
+            strSQL &= ", [FMS_DebtorJournalDist].[Amount] "
+            strSQL &= ", [FMS_DebtorJournalDist].[ForeignAmount] "
+            strSQL &= ", [FMS_DebtorJournalDist].[CurrencyID] "
+            strSQL &= ", [FMS_GL_Account].[GL_AccountNo] AS [GL_AcctNo] "
+            strSQL &= ", " & clsCommonFunctions.GetSQL_MLField(typConnection, "Code", "FMS_GL_Location", "FMS_GL_Location_ML", "GL_Location")
+            strSQL &= ", " & clsCommonFunctions.GetSQL_MLField(typConnection, "AccountName", "FMS_Account", "FMS_Account_ML", "GL_AcctName")
+            strSQL &= " FROM [FMS_DebtorJournalDist] "
+            strSQL &= " LEFT JOIN [FMS_GL_Location] ON [FMS_GL_Location].[ID] = [FMS_DebtorJournalDist].[GL_LocationID] "
+            strSQL &= " LEFT JOIN [FMS_GL_Location_ML] ON [FMS_GL_Location_ML].[GL_LocationID] = [FMS_GL_Location].[ID] "
+            strSQL &= " AND [FMS_GL_Location_ML].[LanguageID] = " & sysInfo.CurrentLanguageID
+            strSQL &= " LEFT JOIN [FMS_GL_Account] ON [FMS_GL_Account].[ID] = [FMS_DebtorJournalDist].[GL_AccountID] "
+            strSQL &= " LEFT JOIN [FMS_Account] ON [FMS_Account].[ID] = [FMS_GL_Account].[AccountID] "
+            strSQL &= " LEFT JOIN [FMS_Account_ML] ON [FMS_Account_ML].[FMS_AccountID] = [FMS_Account].[ID] "
+            strSQL &= " AND [FMS_Account_ML].[LanguageID] = " & sysInfo.CurrentLanguageID
+            strSQL &= " ) AS [FMS_DebtorJournalDist] "
+            strSQL &= " WHERE [DebtorJournalID] = " & typDebtorJournal.ID & vbNewLine
+
+            If bExcludeTradeDebtor Then
+                strSQL &= "   AND NOT ([GL_LocationID] = " & lDebtorsGLLocationID & " AND [GL_AccountID] = " & lDebtorsGLAccountID & ") " & vbNewLine
+                If lDebtorsGLLocationID_ByCustGroup > 0 And lDebtorsGLAccountID_ByCustGroup > 0 Then
+                    strSQL &= "   AND NOT ([GL_LocationID] = " & lDebtorsGLLocationID_ByCustGroup & " AND [GL_AccountID] = " & lDebtorsGLAccountID_ByCustGroup & ") " & vbNewLine
+                End If
+                If lDebtorsGLLocationID_Rounding > 0 And lDebtorsGLAccountID_Rounding > 0 Then
+                    strSQL &= "   AND NOT ([GL_LocationID] = " & lDebtorsGLLocationID_Rounding & " AND [GL_AccountID] = " & lDebtorsGLAccountID_Rounding & ") " & vbNewLine
+                End If
+            End If
+
+        Catch ex As Exception
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+        End Try
+        Return strSQL
+    End Function
+
     Public Shared Function GetGLDistributions(ByVal typDebtorJournal As cls_FMS_DebtorJournal, ByVal bExcludeTradeDebtor As Boolean, ByVal gcsiClient As Object, ByVal typConnection As clsConnectionVars) As DataView
         Dim dtvDataView As DataView
         

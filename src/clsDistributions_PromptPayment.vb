@@ -329,7 +329,7 @@ Public Class clsDistributions_PromptPayment
             ' Each of these calls returns False on failure, whatever the name of the variable
             ' holding the result. A False result stops the invoice before any of the ID checks
             ' below.
-            Dim bttcSuccess As Boolean = gcsiClient.GeneralLedger.SetTradeCreditor_GLDetails(lTradeCredGL_LocID, lTradeCredGLAccntID)
+            Dim bttcSuccess As Boolean = gcsiClient.GeneralLedger.SetTradeCreditor_GLDetails(lTradeCredGLAccntID, lTradeCredGL_LocID)
             If Not bttcSuccess Then Return False
 			Dim bHadError As Boolean
             bHadError = gcsiClient.GeneralLedger.SetCreditorTax_GLDetails(lCredTaxGLAccntID, lCredTaxGL_LocID)
@@ -383,7 +383,7 @@ Public Class clsDistributions_PromptPayment
 
 				Dim lDefaultTradeCreditor_GLLocID, lDefaultTradeCreditor_GLAccNtID As Long
 
-                Dim bReturn As Boolean = gcsiClient.GeneralLedger.SetTradeCreditors_ByCreditorGroup(lCredGroupID, lDefaultTradeCreditor_GLLocID, lDefaultTradeCreditor_GLAccNtID)
+                Dim bReturn As Boolean = gcsiClient.GeneralLedger.SetTradeCreditors_ByCreditorGroup(lCredGroupID, lDefaultTradeCreditor_GLAccNtID, lDefaultTradeCreditor_GLLocID)
 
 				If lDefaultTradeCreditor_GLLocID > 0 And lDefaultTradeCreditor_GLAccNtID > 0 Then
 					lTradeCredGL_LocID = lDefaultTradeCreditor_GLLocID

@@ -1269,7 +1269,7 @@ Public Class clsEmailLog
 
                 If IsClientPref_ConsignmentInTransitAlert() = True Then
                     ' The alert is addressed to the consignment's receiver.
-                    Dim typConsignment As cls_Consignment = clsConsignment.GetConsignment(lConsignmentID, _typConnection, False)
+                    Dim typConsignment As cls_TMS_Consignment = clsConsignment.GetConsignment(lConsignmentID, _typConnection, False)
                     lReceiverID = typConsignment.ReceiverID
 
                     Dim typEmailTemplate As cls_EmailDocumentTemplate = clsEmailTemplate.GetEmailTemplate(EnumEmailAndExportType.Consignment_InTransit_Alert, lConsignmentID, _typConnection, False, 0)
@@ -1420,7 +1420,7 @@ Public Class clsEmailLog
                 Dim lSenderID As Long = 0
 
                 If IsClientPref_ConsignmentPickupInTransitAlert() = True Then
-                    Dim typConsignment As cls_Consignment = clsConsignment.GetConsignment(lConsignmentID, _typConnection, False)
+                    Dim typConsignment As cls_TMS_Consignment = clsConsignment.GetConsignment(lConsignmentID, _typConnection, False)
                     lSenderID = typConsignment.SenderID
 
                     Dim typEmailTemplate As cls_EmailDocumentTemplate = clsEmailTemplate.GetEmailTemplate(EnumEmailAndExportType.Consignment_Pickup_InTransit_Alert, lConsignmentID, _typConnection, False, 0)

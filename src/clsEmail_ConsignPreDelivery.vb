@@ -156,7 +156,7 @@ Public Class clsEmail_ConsignPreDelivery
             Dim memoryStream As New System.IO.MemoryStream   ' needs to be disposed
             Dim sAttachmentName As String = ""
             Dim sMimeType As String = ""
-            Dim iExportType As EnumRunType = clsEmailLogDetailRunTypeVar.GetEnum(typEmailLogLines.TypeID, typConnection)
+            Dim iExportType As EnumEmailLogDetailRunType = clsEmailLogDetailRunTypeVar.GetEnum(typEmailLogLines.TypeID, typConnection)
 
             Dim typCnpreDel As cls_TMS_CNPreDelivery
             typCnpreDel = clsCNPreDelivery.GetTMS_CNPreDelivery(typEmailLogLines.RefID, typConnection)

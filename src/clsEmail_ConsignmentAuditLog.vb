@@ -103,7 +103,7 @@ Public Class clsEmail_ConsignmentAuditLog
             Dim oDWZForm As cls_DWZ_Form = New cls_DWZ_Form
             Dim oDWZReport As cls_DWZ_Report
             Dim sWhere As String = ""
-            Dim bIsCSVExport As Boolean = clsParamVar.GetFlag(typConnection, "EXPORT_MAILING_TYPE", EnumEntryType.Params, EnumEmailAndExportType.Consignment_AuditLog, EnumReturnType.Flag)
+            Dim bIsCSVExport As Boolean = clsParamVar.GetFlag(typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.NumField1, EnumEmailAndExportType.Consignment_AuditLog, ManageParameters.ReturnTypes.FlagField1)
             Dim sExportMailingSubType As String = ""
             If bIsCSVExport Then
                 sMimeType = "text/csv"
@@ -115,7 +115,7 @@ Public Class clsEmail_ConsignmentAuditLog
                 sAttachmentName = typEmailLogLines.TextField3
             End If
             If bIsCSVExport Then
-                sExportMailingSubType = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", EnumEntryType.Params, EnumEmailAndExportType.Consignment_AuditLog, EnumReturnType.SubType)
+                sExportMailingSubType = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.NumField1, EnumEmailAndExportType.Consignment_AuditLog, ManageParameters.ReturnTypes.TextField1)
                 ' Case-insensitive replace of every occurrence, so a template name "Audit.PDF"
                 ' becomes "Audit.csv" in CSV mode.
                 sAttachmentName = Replace(sAttachmentName, ".pdf", ".csv", 1, -1, vbTextCompare)
@@ -129,7 +129,7 @@ Public Class clsEmail_ConsignmentAuditLog
                 ' Failing both, oDWZForm stays the new empty instance.
                 If typFormsReportFormat.DWZFormID > 0 Then
                     oDWZForm = clsDWZForm.GetDWZ_Form(typFormsReportFormat.DWZFormID)
-                ElseIf clsParamVar.GetFlag(typConnection, "ICS_FORMS_REPORT_ITEM", EnumEntryType.Params, enumICSFormsReportItem.Consignment_AuditLog, EnumReturnType.UseDWZ) Then
+                ElseIf clsParamVar.GetFlag(typConnection, "ICS_FORMS_REPORT_ITEM", ManageParameters.ReturnTypes.NumField1, enumICSFormsReportItem.Consignment_AuditLog, ManageParameters.ReturnTypes.FlagField1) Then
                     sWhere = "WHERE Active=1 AND ReportItemID = " & lReportitemID & " AND TypeID = " & clsParamVar.GetID(typConnection, "ICS_FORMS_TYPE", CInt(enumICSFormsType.Export))
                     oDWZForm = clsDWZForm.GetDWZ_Form(sWhere)
                 End If
@@ -236,7 +236,7 @@ Public Class clsEmail_ConsignmentAuditLog
                                                          New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_50", typEmailTemplate.TemplateName, typEmailLogLine.RefNo)),
                                                          vbCritical)
                 Else
-                    typEmailLogLine.AddNewAddress(typEmail.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEntryType.Params))
+                    typEmailLogLine.AddNewAddress(typEmail.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending))
                 End If
             Next
         Catch ex As Exception

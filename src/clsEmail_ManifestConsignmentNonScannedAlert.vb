@@ -129,7 +129,7 @@ Public Class clsEmail_ManifestConsignmentNonScannedAlert
     Try
       Dim msAttachment As New IO.MemoryStream
       Dim sMimeType As String = "application/pdf"
-      Dim eDocType As EmailLogDetailRunType = clsEmailLogDetailRunTypeVar.GetEnum(typEmailLogLines.TypeID, typConnection)
+      Dim eDocType As EnumEmailLogDetailRunType = clsEmailLogDetailRunTypeVar.GetEnum(typEmailLogLines.TypeID, typConnection)
       Dim typManifest As cls_TMS_Manifest = clsTMS_Manifest.GetTMS_Manifest(typEmailLogLines.RefID, typConnection, False)
       If typManifest.ID < 1 Then Return lstMailAttachments
 

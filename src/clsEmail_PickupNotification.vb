@@ -138,7 +138,7 @@ Public Class clsEmail_PickupNotification
     ''' TextField3.
     ''' </summary>
     Public Function GetMailAttachment(ByVal typEmailLogLines As cls_EmailLogLines, ByVal typConnection As clsConnectionVars) As List(Of Net.Mail.Attachment)
-        Dim typEnd As TMS_TRANS_ENDTYPES
+        Dim typEnd As EnumEmailLogDetailRunType
 
         Dim objMailAttachments As List(Of Net.Mail.Attachment) = New List(Of Net.Mail.Attachment)
         Try
@@ -171,7 +171,7 @@ Public Class clsEmail_PickupNotification
 
                     ' The memory stream is not closed here because the attachment reads from
                     ' it until the mail is sent. Disposing the attachment disposes the stream.
-                    Dim typAttachment As Net.Mail.Attachment = New Mail.Attachment(memstream, typContType)
+                    Dim typAttachment As Net.Mail.Attachment = New Net.Mail.Attachment(memstream, typContType)
 
                     objMailAttachments.Add(typAttachment)
                 End If
@@ -518,7 +518,7 @@ Public Class clsEmail_ConsignmentPOD
             Dim sFileLocation As String = ""
             Dim sPrintFile As String
             Dim typEmailLogLine As New cls_EmailLogLines
-            Dim typEnd As TMS_TRANS_ENDTYPES
+            Dim typEnd As EnumEmailLogDetailRunType
             'find the path
             sFileLocation = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", ManageParameters.SearchParam_SortByTypes.Code, "Default").TextField1
             If sFileLocation <> "" Then

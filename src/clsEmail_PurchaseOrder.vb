@@ -28,9 +28,9 @@ Public Class clsEmail_PurchaseOrder
             ' Any other type ID keeps the empty template created in the declaration, and the
             ' validation below decides what happens to it.
             Select Case iEmailLogLinesTypeID
-                Case EnumEmailLogType.PurchaseOrder
+                Case EnumEmailLogDetailRunType.PurchaseOrder
                     typEmailTemplate = clsEmailTemplate.GetEmailTemplate(EnumEmailAndExportType.PurchaseOrder, typPurchaseOrder.ID, typConnection, False, typPurchaseOrder.EnteredByID)
-                Case EnumEmailLogType.PurchaseForecast
+                Case EnumEmailLogDetailRunType.PurchaseForecast
                     typEmailTemplate = clsEmailTemplate.GetEmailTemplate(EnumEmailAndExportType.PurchaseForecast, typPurchaseOrder.ID, typConnection, False, typPurchaseOrder.EnteredByID)
             End Select
 

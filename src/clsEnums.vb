@@ -615,6 +615,9 @@ Public Enum e_TrackingStatus
     Cancelled = 27
     Default_Status = 0
     Scan_On_To_Close_Depot = 28
+    OnManifestReturning = 29
+    OnManifestNDel = 30
+    OnManifestUTP = 31
 End Enum
 
 Public Enum e_TriggerAction
@@ -806,6 +809,7 @@ Public Enum enumICSFormsType
 	''' </summary>
 	Unknown = 0
 	CustomisedByClient = 1
+	Export = 2
 	icsDefault = 10
 	icsClientSpecific = 11
 End Enum

@@ -33,7 +33,7 @@ Public Class clsGS1Barcode
                 Dim dDateValue As Date
                 Dim nNumericValue As Decimal
                 Select Case clsParamVar.GetEnum(typConnection, "DATA_TYPE", DataType)
-                    Case ParamVarDataTypes.statLorralixDate
+                    Case enumDataType.Date
                         If DataLength = 6 Then
                             ' Mid is 1-based, so with a two-character prefix and length 6 it reads
                             ' characters 3 to 8, the same span as Substring(2, 6). Length 6 parses
@@ -44,12 +44,12 @@ Public Class clsGS1Barcode
                             dDateValue = Date.ParseExact(Mid(sBarcode, GS1Prefix.Length + 1, DataLength), "yyyyMMdd", CultureInfo.CurrentCulture)
                         End If
                         sBarcode = sBarcode.Substring(GS1Prefix.Length + DataLength)
-                    Case ParamVarDataTypes.statLorralixNumeric
+                    Case enumDataType.Number
                         If FixedLength = YesNoType.Yes Then
                             nNumericValue = Val(Mid(sBarcode, GS1Prefix.Length + 1, DataLength))
                             sBarcode = Mid(sBarcode, GS1Prefix.Length + DataLength + 1)
                         End If
-                    Case ParamVarDataTypes.statLorralixList
+                    Case enumDataType.String
                         If FixedLength = YesNoType.Yes Then
                             SerialBatch = sBarcode.Substring(GS1Prefix.Length, DataLength)
                             sBarcode = sBarcode.Substring(GS1Prefix.Length + DataLength)
@@ -72,20 +72,20 @@ Public Class clsGS1Barcode
                 ' field.
                 Dim ICSField As Int64 = Val(clsParamVar.GetValue(typConnection, "GS1_PREFIX", ReturnTypes.Code, lGS1Prefix, ReturnTypes.NumField1))
                 Select Case clsParamVar.GetEnum(typConnection, "ICS_FIELD", ICSField)
-                    Case ParamVarICSFields.statProductCode
+                    Case eICSField.ProductCode
                         retBarcode.ProductCode = SerialBatch
                         retBarcode.HasProductCode = True
-                    Case ParamVarICSFields.statSerialBatch
+                    Case eICSField.SerialBatch
                         retBarcode.SerialBatch = SerialBatch
                         retBarcode.HasAnySerialBatchInfo = True
-                    Case ParamVarICSFields.statUseByDate
+                    Case eICSField.UseByDate
                         retBarcode.UseByDate = dDateValue
                         retBarcode.HasAnySerialBatchInfo = True
-                    Case ParamVarICSFields.statProd_Pallet_Barcode_Field
+                    Case eICSField.PalletBarcode
                         retBarcode.PalletBarcode = SerialBatch
-                    Case ParamVarICSFields.statProduct_Barcode_Field
+                    Case eICSField.ProductBarcode
                         retBarcode.ProductBarcode = SerialBatch
-                    Case ParamVarICSFields.statMfg_Date
+                    Case eICSField.MfgDate
                         retBarcode.MfgDate = dDateValue
                         retBarcode.HasAnySerialBatchInfo = True
 

@@ -322,7 +322,7 @@ Partial Public Class clsImport
         Dim lTID As Long = 0
         Try
             If lPricingCodeID < 1 Then Exit Function
-            Dim DS As DataSet = clsParamVar.GetDataset(_typConnection, "IMPORT_TEMPLATE_LINK_PRICING", 9, lPricingCodeID, False)
+            Dim DS As DataSet = clsParamVar.GetDataset(_typConnection, "IMPORT_TEMPLATE_LINK_PRICING", ReturnTypes.NumField5, lPricingCodeID, False)
 
             If DS Is Nothing Then Exit Function
 

@@ -76,7 +76,7 @@ Partial Public Class clsImport
                 End If
             End If
 
-            Me(gdvImportedData) = bShowAllFileColumns
+            ViewAllFileColumns(gdvImportedData) = bShowAllFileColumns
             ViewWorkingColumns(gdvImportedData) = bShowWorkingColumns
 
             ' Ending the update and refreshing lets the grid lay out the bound data before best
@@ -380,6 +380,7 @@ Partial Public Class clsImport
         Public LookupQuery As String = String.Empty
         Public LookupData As DataTable
         Public CanBeCreated As Boolean 'public value, only used when used in a template column
+        Public FilterID As Long 'the ratecard filter whose values this column holds
         ''' <summary>
         ''' This is a shallow copy: the clone shares LookupData with the original, so
         ''' CreateLookupList on either one disposes the table both point to.
@@ -428,6 +429,7 @@ Partial Public Class clsImport
     Partial Public Class TemplateMap
         Implements ICloneable
 
+        Public ID As Long 'the IMPORT_TEMPLATE_FIELDS row
         Public InColumnName As String
         Public Description As String
         Public ColumnType As clsImport.TemplateColumnType  ' ie. :Wellanex Field names!!!

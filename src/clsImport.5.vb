@@ -409,6 +409,123 @@ Partial Public Class clsImport
         End Try
     End Function
 
+    ''' <summary>
+    ''' Loads the current template (TemplateID) into _typTemplateName and _TemplateMaps from the
+    ''' Param rows that CreateTemplateFromPricingCode and CopyToNewTemplate write, each tied to the
+    ''' template by NumField1:
+    ''' IMPORT_TEMPLATE_NAMES (its ID is TemplateID): Code, Description, and NumField1 = the
+    ''' IMPORT_GENERAL_DESTINATION_TYPE row of the destination.
+    ''' IMPORT_TEMPLATE_FIELDS, one map each in ID order: TextField1 = the file's column name,
+    ''' Description, FlagField2 = always required, NumField3 = the IMPORT_TEMPLATE_COLUMN_TYPE row,
+    ''' whose NumField1 is its enumImportTemplateColumnType.
+    ''' IMPORT_TEMPLATE_ORDER: TextField1 = the code of the field it orders (a copy's field code
+    ''' may carry a number suffix), NumField10 = its position, NumField2 = the DATA_TYPE row of its
+    ''' type.
+    ''' IMPORT_TEMPLATE_LINK_PRICING: a row with no column type (NumField2 = 0) holds the
+    ''' template's pricing code in NumField5; a row with one gives every map of that column type its
+    ''' pricing link: NumField3 = the PRICING_TABLE_TYPE_ENUM row, NumField5 = pricing code,
+    ''' NumField10 = main pricing code priority.
+    ''' Only active field, order and link rows count. Returns False when there is no template or
+    ''' its name row is missing, leaving no maps.
+    ''' </summary>
+    Private Function LoadImportTemplate() As Boolean
+        Dim bSuccess As Boolean = False
+        Try
+            _TemplateMaps.Clear()
+            _typTemplateName = New ImportTemplateName
+
+            If TemplateID <= 0 Then Exit Try
+
+            ' Templates are written outside this class too, so the cached rows are dropped first,
+            ' as DeleteTemplate does after a change.
+            clsParamVar.Reset(_typConnection, "IMPORT_TEMPLATE_NAMES")
+            clsParamVar.Reset(_typConnection, "IMPORT_TEMPLATE_ORDER")
+            clsParamVar.Reset(_typConnection, "IMPORT_TEMPLATE_LINK_PRICING")
+            clsParamVar.Reset(_typConnection, "IMPORT_TEMPLATE_FIELDS")
+
+            Dim prmName As cls_Param = clsParamVar.GetClass(_typConnection, "IMPORT_TEMPLATE_NAMES", TemplateID)
+            If prmName Is Nothing OrElse prmName.ID <> TemplateID Then Exit Try
+
+            _typTemplateName.ID = prmName.ID
+            _typTemplateName.Code = prmName.Code
+            _typTemplateName.Description = prmName.Description
+            Dim lDestinationTypeID As Long = CLng(prmName.NumField1)
+            If lDestinationTypeID > 0 Then
+                Dim prmDestination As cls_Param = clsParamVar.GetClass(_typConnection, "IMPORT_GENERAL_DESTINATION_TYPE", lDestinationTypeID)
+                _typTemplateName._TypeCode = prmDestination.Code
+                _typTemplateName._TypeDesc = prmDestination.Description
+                ' The destination's enum value is in the column CreateTemplateFromPricingCode finds
+                ' the row by; -9999 means the row is missing.
+                Dim iDestination As Integer = clsParamVar.GetEnum(_typConnection, "IMPORT_GENERAL_DESTINATION_TYPE", lDestinationTypeID, CType(24, ReturnTypes))
+                If iDestination <> -9999 Then _typTemplateName.Type = CType(iDestination, enumImportGenDestinationType)
+            End If
+
+            Dim sCondition As String = "NumField1 = " & TemplateID.ToString
+            Dim dicFieldCodes As New Dictionary(Of TemplateMap, String)
+
+            For Each prmField As cls_Param In clsParamVar.GetParamList_Condition(_typConnection, "IMPORT_TEMPLATE_FIELDS", sCondition)
+                Dim typMap As New TemplateMap
+                typMap.ID = prmField.ID
+                typMap.InColumnName = prmField.TextField1
+                typMap.Description = prmField.Description
+                typMap.AlwaysRequired = (prmField.FlagField2 <> 0)
+                typMap.TransformScript = ""
+
+                typMap.ColumnType = New TemplateColumnType
+                typMap.ColumnType.ID = CLng(prmField.NumField3)
+                typMap.ColumnType.WorkingFieldName = ""
+                If typMap.ColumnType.ID > 0 Then
+                    Dim prmColumnType As cls_Param = clsParamVar.GetClass(_typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", typMap.ColumnType.ID)
+                    typMap.ColumnType.Code = prmColumnType.Code
+                    typMap.ColumnType.Description = prmColumnType.Description
+                    If prmColumnType.ID > 0 Then typMap.ColumnType.Type = CType(CInt(prmColumnType.NumField1), enumImportTemplateColumnType)
+                End If
+
+                _TemplateMaps.Add(typMap)
+                dicFieldCodes.Add(typMap, prmField.Code.Trim.ToUpper)
+            Next
+
+            For Each prmOrder As cls_Param In clsParamVar.GetParamList_Condition(_typConnection, "IMPORT_TEMPLATE_ORDER", sCondition)
+                Dim sFieldCode As String = prmOrder.TextField1.Trim.ToUpper
+                Dim sOrderDesc As String = prmOrder.Description
+                Dim typMap As TemplateMap = dicFieldCodes.Where(Function(x) x.Value = sFieldCode).Select(Function(x) x.Key).FirstOrDefault
+                If typMap Is Nothing AndAlso sFieldCode <> "" Then
+                    typMap = dicFieldCodes.Where(Function(x) x.Key.Description = sOrderDesc AndAlso x.Value.StartsWith(sFieldCode) AndAlso IsNumeric(x.Value.Substring(sFieldCode.Length))).Select(Function(x) x.Key).FirstOrDefault
+                End If
+                If typMap Is Nothing Then Continue For
+
+                typMap.ImportOrder = CInt(prmOrder.NumField10)
+                Dim iDataType As Integer = clsParamVar.GetEnum(_typConnection, "DATA_TYPE", CLng(prmOrder.NumField2), ReturnTypes.NumField1)
+                If iDataType <> -9999 Then typMap.OrderType = CType(iDataType, enumDataType)
+            Next
+
+            For Each prmLink As cls_Param In clsParamVar.GetParamList_Condition(_typConnection, "IMPORT_TEMPLATE_LINK_PRICING", sCondition)
+                Dim lColumnTypeID As Long = CLng(prmLink.NumField2)
+                If lColumnTypeID = 0 Then
+                    If _typTemplateName._OverallPricingCodeID = 0 Then _typTemplateName._OverallPricingCodeID = CLng(prmLink.NumField5)
+                    Continue For
+                End If
+
+                Dim typLink As New TemplateMap.PricingLinks
+                typLink.PricingCodeID = CLng(prmLink.NumField5)
+                typLink.MainPricingCodePriority = CInt(prmLink.NumField10)
+                If prmLink.NumField3 > 0 Then
+                    Dim iTableType As Integer = clsParamVar.GetEnum(_typConnection, "PRICING_TABLE_TYPE_ENUM", CLng(prmLink.NumField3), ReturnTypes.NumField1)
+                    If iTableType <> -9999 Then typLink.PricingTableType = CType(iTableType, enumPricingTableType)
+                End If
+
+                For Each typMap As TemplateMap In _TemplateMaps.Where(Function(x) x.ColumnType.ID = lColumnTypeID)
+                    typMap.Pricing = CType(typLink.Clone, TemplateMap.PricingLinks)
+                Next
+            Next
+
+            bSuccess = True
+        Catch ex As Exception
+            _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+        End Try
+        Return bSuccess
+    End Function
+
     Private Function PrepareToCreateTemplate(ByVal typPriceCode As clsNewPricingCodeVariables) As Object
         Try
             Dim sSQLGrid As String = String.Empty

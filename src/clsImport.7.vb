@@ -310,6 +310,56 @@ Partial Public Class clsImport
 
     End Function
 
+    ''' <summary>
+    ''' Writes the products that WriteProductDataToClass left in ImportedClass: a product whose code
+    ''' matched an existing one (ID above 0) is updated, any other is inserted, all in one
+    ''' transaction. Unless bSuppressConfirmationMessage, the user confirms first; Cancel returns
+    ''' False. The first failure rolls everything back and is reported.
+    ''' </summary>
+    Private Function WriteProductDataToDB(ByVal bSuppressConfirmationMessage As Boolean) As Boolean
+
+        Dim bReturnValue As Boolean = False
+
+        Try
+            Dim lstProducts As List(Of cls_Product) = TryCast(ImportedClass, List(Of cls_Product))
+            If lstProducts Is Nothing OrElse lstProducts.Count = 0 Then Exit Try
+
+            If Not bSuppressConfirmationMessage Then
+                If _typConnection.chlHandler.MLMsg_Handler("You are about to write directly to the Database" & vbNewLine & "Are you sure?", MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical Or MsgBoxStyle.Question) = MsgBoxResult.Cancel Then Exit Try
+            End If
+
+            bReturnValue = _typConnection.dbcConnector.BeginTransaction()
+            If Not bReturnValue Then Exit Try
+
+            ProgressReset(lstProducts.Count)
+            For Each typProduct As cls_Product In lstProducts
+                If typProduct.ID > 0 Then
+                    bReturnValue = clsProduct.UpdateProduct(typProduct, _typConnection, True)
+                Else
+                    bReturnValue = clsProduct.InsertProduct(typProduct, _typConnection, True)
+                End If
+                If Not bReturnValue Then Exit For
+                ProgressIncrement()
+            Next
+
+            If bReturnValue Then
+                bReturnValue = _typConnection.dbcConnector.CommitTransaction
+            Else
+                _typConnection.dbcConnector.RollbackTransaction()
+            End If
+
+            If Not bReturnValue Then
+                _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly)
+                _typConnection.dbcConnector.ClearErrorException()
+            End If
+
+        Catch ex As Exception
+            _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly)
+        End Try
+
+        Return bReturnValue
+    End Function
+
 #End Region ' Write Product Data From Table To Class
 
 End Class

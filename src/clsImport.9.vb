@@ -166,6 +166,37 @@ Partial Public Class clsImport
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Sub
+    ''' <summary>
+    ''' Checks that a template is loaded (a TemplateID with column maps) and, with
+    ''' bCheckTemplateType, that it is made for this import's destination (a generic import takes
+    ''' any template). On a failed check the user is told, unless bSuppressWarningMessage, and
+    ''' False is returned. Otherwise the incoming data is linked to the template, which adds the
+    ''' working columns the maps need, and the result of that is returned. bCheckEventEnabled is
+    ''' taken in the callers' form; this class raises no check event.
+    ''' </summary>
+    Private Function CheckTemplateWithMessage(ByVal bSuppressWarningMessage As Boolean, Optional ByVal bCheckEventEnabled As Boolean = False, Optional ByVal bCheckTemplateType As Boolean = True) As Boolean
+        Dim bSuccess As Boolean = False
+        Try
+            Dim sTemplateCode As String = ""
+            If _typTemplateName IsNot Nothing Then sTemplateCode = _typTemplateName.Code
+
+            If Me.TemplateID <= 0 Or _TemplateMaps.Count = 0 Then
+                If Not bSuppressWarningMessage Then _typConnection.chlHandler.MLMsg_Handler("clsImport_25", MsgBoxStyle.Exclamation, sTemplateCode)
+                Return False
+            End If
+
+            If bCheckTemplateType AndAlso _eThisImportDestination <> enumImportGenDestinationType.GenericNonSpecific AndAlso
+               (_typTemplateName Is Nothing OrElse _typTemplateName.Type <> _eThisImportDestination) Then
+                If Not bSuppressWarningMessage Then _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, "Import template " & sTemplateCode & " is not made for a " & _eThisImportDestination.ToString & " import.", MsgBoxStyle.Exclamation)
+                Return False
+            End If
+
+            bSuccess = LinkIncomingDataToTemplate()
+        Catch ex As Exception
+            _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+        End Try
+        Return bSuccess
+    End Function
     Private Function LinkIncomingDataToTemplate() As Boolean
         Dim bSuccess As Boolean = False
 
@@ -192,7 +223,7 @@ Partial Public Class clsImport
             'now add again all Always columns that may be not listed in the import file
             For Each ItemTemplate In _TemplateMaps
                 Dim lstInData As List(Of IncomingField) = (From p In _lstInFields
-                                                           Where p.MapMatrix.ColumnType IsNot Nothing AndAlso p.MapMatrix.ColumnType.Type = ItemTemplate.ColumnType.Type).ToList
+                                                           Where p.MapMatrix IsNot Nothing AndAlso p.MapMatrix.ColumnType IsNot Nothing AndAlso p.MapMatrix.ColumnType.Type = ItemTemplate.ColumnType.Type).ToList
                 If (lstInData Is Nothing) OrElse (lstInData.Count = 0) Then
                     Dim bReq As Boolean = ItemTemplate.AlwaysRequired
                     GenerateAddWorkingColumns(ItemTemplate, lstRequiredColumnsToAdd)
@@ -311,6 +342,50 @@ Partial Public Class clsImport
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return typRes
+    End Function
+
+    ''' <summary>
+    ''' Finds the template map of an incoming column (its InColumnName, compared without case or
+    ''' outer spaces) and fills typField with the column name, the map (Nothing for a column the
+    ''' template lacks) and Essential (True when the template holds the column). With
+    ''' bUseKnownFields an entry already in _lstInFields is handed back as it is; otherwise, with
+    ''' bAddToInFields, the new entry is added to _lstInFields. Returns True when the column was
+    ''' found or added.
+    ''' </summary>
+    Private Function FindColumnImMapMatrix(ByVal sColumnName As String, ByRef typField As IncomingField, ByVal bUseKnownFields As Boolean, ByVal bAddToInFields As Boolean) As Boolean
+        Dim bFound As Boolean = False
+        Try
+            If bUseKnownFields Then
+                Dim typKnown As IncomingField = GetInField(sColumnName)
+                If typKnown IsNot Nothing Then
+                    typField = typKnown
+                    Return True
+                End If
+            End If
+
+            Dim sFind As String = sColumnName.Trim.ToUpper
+            typField.InColumnName = sColumnName
+            typField.MapMatrix = _TemplateMaps.FirstOrDefault(Function(x) x.InColumnName IsNot Nothing AndAlso x.InColumnName.Trim.ToUpper = sFind)
+            typField.Essential = typField.MapMatrix IsNot Nothing
+            bFound = typField.Essential
+
+            If bAddToInFields Then
+                _lstInFields.Add(typField)
+                bFound = True
+            End If
+        Catch ex As Exception
+            _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+        End Try
+        Return bFound
+    End Function
+
+    ''' <summary>
+    ''' The entry of _lstInFields for an incoming column (name compared without case or outer
+    ''' spaces), or Nothing.
+    ''' </summary>
+    Private Function GetInField(ByVal sColumnName As String) As IncomingField
+        Dim sFind As String = sColumnName.Trim.ToUpper
+        Return _lstInFields.FirstOrDefault(Function(x) x.InColumnName IsNot Nothing AndAlso x.InColumnName.Trim.ToUpper = sFind)
     End Function
 
     Private Function GetMatchedValueFromColumnType(ByVal drRow As DataRow, ByVal eFindColumn As enumImportTemplateColumnType, ByVal bAlsoCheckTwin As Boolean) As Object

@@ -109,7 +109,7 @@ Public Class clsJournalPosting
                 ' and reports any connector error.
                 If typJournal.JournalTypeID = clsParamVar.GetID(typConnection, _
                                                     "JOURNAL_TYPE", _
-                                                    enumJournalType_Types.GSTJournal, _
+                                                    eJournalType.TaxJournal, _
                                                     ManageParameters.ReturnTypes.ID) Then
 
                     If bWithinTransaction = False Then
@@ -581,7 +581,7 @@ Public Class clsJournalPosting
             If bIsReverse Then
                 ' Reversal puts the journal back to Open. Posting moves Correcting to
                 ' CorrectingPosted and any other status to Posted.
-                lReviewProcessStatusID = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", enumJournal_ReviewProcessStatus_Types.Open, ManageParameters.ReturnTypes.ID)
+                lReviewProcessStatusID = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Entered, ManageParameters.ReturnTypes.ID)
             Else
                 If typJournal.ReviewProcessStatusID = _lStatusID_Correcting Then
                     lReviewProcessStatusID = _lStatusID_CorrectingPosted
@@ -693,7 +693,7 @@ Public Class clsJournalPosting
                     .DocNo = "Journal No. " & typJournal.JournalNo
                     .DocTypeID = clsParamVar.GetID(typConnection, _
                                        "BAS_DOCUMENT_TYPE", _
-                                       enumBASDocumentType.ManualProcess, _
+                                       eBasDocumentType.ManualBAS, _
                                        ManageParameters.ReturnTypes.ID)
 
                     .LastUpdated = Now
@@ -772,17 +772,17 @@ Public Class clsJournalPosting
             _lStatusID_Posted = _
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
                                                              SearchParam_Types.NumField1, _
-                                                             enumJournal_ReviewProcessStatusID.Posted, _
+                                                             eJournalReviewProcessStatus.Posted, _
                                                              SearchParam_SortByTypes.Description)
             _lStatusID_Correcting = _
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
                                                              SearchParam_Types.NumField1, _
-                                                             enumJournal_ReviewProcessStatusID_Search.Correcting, _
+                                                             eJournalReviewProcessStatus.Correcting, _
                                                              SearchParam_SortByTypes.Description)
             _lStatusID_CorrectingPosted = _
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
                                                              SearchParam_Types.NumField1, _
-                                                             enumJournal_ReviewProcessStatusID_Search.CorrectingPosted, _
+                                                             eJournalReviewProcessStatus.Correcting_Posted, _
                                                              SearchParam_SortByTypes.Description)
 
 

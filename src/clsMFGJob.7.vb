@@ -484,7 +484,7 @@ Partial Public Class clsMFGJob
                     Select Case .VariationType
                         ' A substitute adds its quantity to the product, creating the row when the
                         ' product is not yet listed.
-                        Case VariationType.Substitute
+                        Case eMFGJobVariationType.Substitute
                             ' RowFilter is left set on exit, so callers reset it before reading
                             ' the whole list.
                             dtvParts.RowFilter = "ProductID = " & .ProductID
@@ -508,7 +508,7 @@ Partial Public Class clsMFGJob
                         ' An exchange moves quantity: it is taken off ProductID and added to
                         ' NewProductID. Example: exchanging 4 turns 10 of the old product into 6
                         ' and adds 4 of the new one.
-                        Case VariationType.Exchange
+                        Case eMFGJobVariationType.Exchange
                             dtvParts.RowFilter = "ProductID = " & .ProductID
                             If dtvParts.Count = 0 Then
                                 dtrNew = dtvParts.Table.NewRow

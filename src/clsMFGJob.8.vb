@@ -251,7 +251,7 @@ Partial Public Class clsMFGJob
         Try
             Dim strSQL As String = ""
             strSQL = "SELECT TOP 1 ID FROM WMS_PutAway WHERE MfgJobID = " & lJobID
-            strSQL &= " AND StatusID = " & clsParamVar.GetID(_typConnection, "PUT_AWAY_STATUS", PutAwayStatuses.JOBSTATUS_PUTAWAY_PENDING)
+            strSQL &= " AND StatusID = " & clsParamVar.GetID(_typConnection, "PUT_AWAY_STATUS", ePutawayStatus.Issued)
             Dim dsPutAway As DataSet
 
             dsPutAway = _dbcConnector.GetDataSet(strSQL)

@@ -920,23 +920,23 @@ Public Class clsMFGJobProcess
 									Dim lRepLineID As Long = clsParamVar.GetEnum(_typConnectionVars, "REPLENISHMENT_METHOD", _
 											lBinReplenMethodID, ReturnTypes.NumField1, False)
 									Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", lRepLineID, ReturnTypes.NumField1, False)
-										Case REPLENISHMENT_INTERVAL.Daily
+										Case EnumIntervalType.Day
 											bIsFixedInterval = True
 											' Daily is the only interval counted in operating
 											' days. A lead time of 3 gives 2, so the stock date
 											' falls 2 operating days before the start.
 											dIntervalSize = 1 * dReplenLeadTime
 											dIntervalSize = dIntervalSize + -1
-										Case REPLENISHMENT_INTERVAL.Weekly
+										Case EnumIntervalType.Week
 											dIntervalSize = 7 * dReplenLeadTime
-										Case REPLENISHMENT_INTERVAL.Monthly
+										Case EnumIntervalType.Month
 											' Monthly counts the calendar days from today to the
 											' same day N months on, with the lead time rounded by
 											' CInt. A lead time of 1 gives 28 to 31 depending on
 											' the current month.
 											Dim pDuration As TimeSpan = Today.AddMonths(CInt(1 * dReplenLeadTime)).Subtract(Today)
 											dIntervalSize = pDuration.Days
-										Case REPLENISHMENT_INTERVAL.Yearly
+										Case EnumIntervalType.Year
 											' Yearly uses 365 days per unit, with no leap-year
 											' adjustment.
 											dIntervalSize = 365 * dReplenLeadTime

@@ -1027,14 +1027,14 @@ Public Class clsMasterBatch
                 ' forecast-proposed stays ForecastProposed. Otherwise it becomes ChildWIP when an
                 ' extra-ID list is being collected, and Entered when it is not.
                 If typBatchCard.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.Code) Then
-                    newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", MasterBatchStatusOptions.Forecast, ReturnTypes.ID, False)
+                    newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ReturnTypes.ID, False)
                 ElseIf typBatchCard.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.Code) Then
-                    newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", MasterBatchStatusOptions.ForecastProposed, ReturnTypes.ID, False)
+                    newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.ProposedForecast, ReturnTypes.ID, False)
                 Else
                     If lstExtraMasterBatchIDs IsNot Nothing Then
-                        newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", MasterBatchStatusOptions.ChildWIP, ReturnTypes.ID, False)
+                        newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.ChildWIP, ReturnTypes.ID, False)
                     Else
-                        newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", MasterBatchStatusOptions.Entered, ReturnTypes.ID, False)
+                        newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Entered, ReturnTypes.ID, False)
                     End If
                 End If
                 ' The new master batch is inserted with no batch lines, so SaveBatches creates no
@@ -1936,7 +1936,7 @@ ExitFrom:
             End If
 
             '#2 Is the master batch already cancelled?
-            If typMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", MasterBatchStatusOptions.Cancelled, ReturnTypes.ID, False) Then ' The record has recently changed
+            If typMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Cancelled, ReturnTypes.ID, False) Then ' The record has recently changed
                 typConnection.chlHandler.MLMsg_Handler("clsMasterBatch_4", MsgBoxStyle.Exclamation) 'Cannot cancel this batch as another user has already amended this record
                 Return False
             End If
@@ -2015,7 +2015,7 @@ ExitFrom:
             Dim strSQL As String = ""
 
             ' Only a master batch in Forecast status can be confirmed.
-            If typMasterBatch.StatusID <> clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", MasterBatchStatusOptions.Forecast, ReturnTypes.ID, False) Then ' The record has recently changed
+            If typMasterBatch.StatusID <> clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ReturnTypes.ID, False) Then ' The record has recently changed
                 typConnection.chlHandler.MLMsg_Handler("clsMasterBatch_5", MsgBoxStyle.Exclamation) 'Cannot confirm forecast on status other than Forecast
                 Return False
             End If

@@ -35,7 +35,7 @@ Public Class clsPOSGroup
                         ' POS_ATTRIBUTE_REFERENCE parameters and ties attributes and data bindings
                         ' to groups.
                         typPOSGroup.ReferenceTypeID = clsParamVar.GetClass(typConnection _
-                                                                         , enuParamVarCategory.POS_ATTRIBUTE_REFERENCE _
+                                                                         , clsParamName.POSAttributeReference _
                                                                          , ManageParameters.ReturnTypes.NumField1 _
                                                                          , ePOSAttributeReference.POS_Group _
                                                                          , False).ID
@@ -80,7 +80,7 @@ Public Class clsPOSGroup
 
                             ' The reference type lookup runs once for every row.
                             typPOSGroup.ReferenceTypeID = clsParamVar.GetClass(typConnection _
-                                                                             , enuParamVarCategory.POS_ATTRIBUTE_REFERENCE _
+                                                                             , clsParamName.POSAttributeReference _
                                                                              , ManageParameters.ReturnTypes.NumField1 _
                                                                              , ePOSAttributeReference.POS_Group _
                                                                              , False).ID
@@ -152,7 +152,7 @@ Public Class clsPOSGroup
             typPOSGroup.ID = typConnection.dbcConnector.Identity
 
             ' Get Reference Type for Attributes
-            typPOSGroup.ReferenceTypeID = clsParamVar.GetClass(typConnection, enuParamVarCategory.POS_ATTRIBUTE_REFERENCE _
+            typPOSGroup.ReferenceTypeID = clsParamVar.GetClass(typConnection, clsParamName.POSAttributeReference _
                                                                     , ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Group, False).ID
 
             ' Child rows are written in the same transaction as the group, so a rollback also

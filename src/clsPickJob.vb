@@ -394,7 +394,7 @@ Public Class clsPickJob : Implements iGetDetails
             Dim clsPar As New clsMFGJobProcess(_typConnectionVars)
             Dim lngJobLockType As Long = CLng(_prmParam.GetParamID("RECORD_LOCK_TYPE",
                                      SearchParam_Types.NumField1,
-                                     clsMFGJobRecordLock.eMFGRecordLockTypes.eJob,
+                                     eRecordLockType.Job_MFG,
                                      SearchParam_SortByTypes.ID))
 
             Dim typPickJob As cls_MFG_PickJob = GetMFG_PickJob(lPickJobID)
@@ -551,7 +551,7 @@ Public Class clsPickJob : Implements iGetDetails
             'Imposible to reverse if record(s) are locked
             Dim lngLockType As Long = CLng(_prmParam.GetParamID("RECORD_LOCK_TYPE",
                                                            SearchParam_Types.NumField1,
-                                                           clsMFGJobRecordLock.eMFGRecordLockTypes.eJob,
+                                                           eRecordLockType.Job_MFG,
                                                            SearchParam_SortByTypes.ID))
             ' Any result other than FalseValue, including an error, is treated as locked.
             If clsRecordLock.CheckLock(lngLockType, typPickJob.JobID, False, typConnection, sErrMsg, "", 0) <> TrueFalseErrorType.False Then

@@ -161,10 +161,10 @@ Public Class clsPlanMoveScheduledItems
         ''' </summary>
         Private Sub InitClass(ByVal typConnection As clsConnectionVars)
             Try
-                _lMasterBatch_RecLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, eLockType.FML_MasterBatch, ManageParameters.SearchParam_SortByTypes.ID)
-                _lBatchCard_RecLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, eLockType.FML_BatchCard, ManageParameters.SearchParam_SortByTypes.ID)
-                _lWorkCentreBusyScheduling_RecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eLockType.WorkCentreBusyScheduling, ManageParameters.ReturnTypes.NumField1, False)
-                _lWorkCentreEdit_RecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eLockType.WorkCentreEdit, ManageParameters.ReturnTypes.NumField1, False)
+                _lMasterBatch_RecLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, eRecordLockType.FML_MasterBatch, ManageParameters.SearchParam_SortByTypes.ID)
+                _lBatchCard_RecLockType = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, eRecordLockType.FML_BatchCard, ManageParameters.SearchParam_SortByTypes.ID)
+                _lWorkCentreBusyScheduling_RecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.WorkCentreBusyScheduling, ManageParameters.ReturnTypes.NumField1, False)
+                _lWorkCentreEdit_RecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.WorkCentreEdit, ManageParameters.ReturnTypes.NumField1, False)
 
                 ' No master ID list can produce this value, so the first LoadAllMasterPlans call
                 ' always loads.

@@ -195,8 +195,8 @@ Public Class clsPreInvoice_PurchaseCredit
             If _lInvoiceTypeID = 0 Then
                 ' Both IDs are loaded only when _lInvoiceTypeID is 0, so _lPurchaseCreditTypeID is
                 ' never loaded on its own.
-                _lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, INVOICE_RECORD_TYPE_INVOICES, SearchParam_SortByTypes.NumField1))
-                _lPurchaseCreditTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.NumField1, INVOICE_RUN_TYPE_PURCHASE_CREDITS, SearchParam_SortByTypes.NumField1))
+                _lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, eInvoiceRecordType.Invoice, SearchParam_SortByTypes.NumField1))
+                _lPurchaseCreditTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.NumField1, eInvoiceRunType.PurchaseCredit, SearchParam_SortByTypes.NumField1))
             End If
 
             If _sExtraCharge = "" Then _sExtraCharge = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Extra Charge", SearchParam_SortByTypes.Description)

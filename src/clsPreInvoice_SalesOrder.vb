@@ -258,9 +258,9 @@ Public Class clsPreInvoice_SalesOrder
 	Private Shared Sub InitialiseVariables(typConnection As clsConnectionVars)
 		Try
 			If _lInvoiceTypeID = 0 Then
-				_lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, InvoiceRecordTypes.Invoice, SearchParam_SortByTypes.ID))
-				_lCreditNoteTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, InvoiceRecordTypes.CreditDebitNote, SearchParam_SortByTypes.ID))
-				_lSalesInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", SearchParam_Types.NumField1, ServicesRunTypes.Sales_Invoice, SearchParam_SortByTypes.ID))
+				_lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, eInvoiceRecordType.Invoice, SearchParam_SortByTypes.ID))
+				_lCreditNoteTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, eInvoiceRecordType.CreditNotes, SearchParam_SortByTypes.ID))
+				_lSalesInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", SearchParam_Types.NumField1, eInvoiceRunType.SalesOrder, SearchParam_SortByTypes.ID))
 				_lExciseDutyID = Val(typConnection.prmParameters.GetParamID("SALES_EXTRA_CHARGES", SearchParam_Types.NumField1, SalesExtraChargeType.ExciseDuty, SearchParam_SortByTypes.ID))
 			End If
 		Catch ex As Exception
@@ -285,7 +285,7 @@ Public Class clsPreInvoice_SalesOrder
 			Dim bok As Boolean
 
 			' The "invoiced" financial status ID, cached for the life of the process.
-			If _lInvoicedStatusID = 0 Then _lInvoicedStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, SalesOrderFinStatus.invoiced, SearchParam_SortByTypes.ID))
+			If _lInvoicedStatusID = 0 Then _lInvoicedStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, eSalesOrdFinancialStatus.invoiced, SearchParam_SortByTypes.ID))
 
 
 			' The order is reloaded when none is passed or it has no ID. Because the parameter is

@@ -130,7 +130,7 @@ Public Class clsPrintPurchaseOrderReceipt
 
 			' Val gives 0 for a non-numeric default, so QA stays off unless the stored value
 			' equals the Yes value.
-			If CLng(Val(_typDefaultValueVar.GetValue("UseQA", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, CRT_NumChar) Then
+			If CLng(Val(_typDefaultValueVar.GetValue("UseQA", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID) Then
 				_bUseQA = True
 			End If
 

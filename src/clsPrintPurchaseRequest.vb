@@ -227,7 +227,7 @@ Public Class clsPrintPurchaseRequest
             End If
             _dicPrintFormats = _dicFormats(sFormatName)
             ' Zero means not yet looked up; the sundry type ID is then cached for all instances.
-            If _lSundryTypeID = 0 Then _lSundryTypeID = typConnection.prmParameters.GetParamID("PURCHASE_REQUEST_TYPE", SearchParam_Types.NumField1, PurchaseRequestType.Sundry, 6)
+            If _lSundryTypeID = 0 Then _lSundryTypeID = typConnection.prmParameters.GetParamID("PURCHASE_REQUEST_TYPE", SearchParam_Types.NumField1, ePurchaseRequestType.SundryRequest, 6)
             Dim bSundryFormat As Boolean = (typPurchaseRequest.RequestTypeID = _lSundryTypeID)
             _dtvLines = clsPurchaseRequestLine.GetPurchaseRequestLines(typPurchaseRequest.ID, bSundryFormat, typConnection, "grdPurchaseRequestProduct")
         Catch ex As Exception

@@ -180,7 +180,7 @@ Public Class clsPrintStockOrderReceipt
         Dim iPageNumber As Integer  'Index for the current page number
         Dim iSpacingAvailable As Integer  'The space available for the line item and notes sections
         Dim dsMultiCurrency As DataSet
-        Dim objPOLineBL As clsStockOrderLineBL
+        Dim objPOLineBL As clsStockOrderLine
 
         Try
 

@@ -2808,16 +2808,16 @@ Public Class clsProduct
             End If
 
             Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", lIntervalUOM, ManageParameters.ReturnTypes.ID, False)
-                Case clsProductVar.PRODUCTINTERVAL.DAY
+                Case EnumIntervalType.DAY
                     dteUseByDate = dteMfgDate.AddDays(lNoOfIntervals)
-                Case clsProductVar.PRODUCTINTERVAL.MONTH
+                Case EnumIntervalType.MONTH
                     ' AddMonths clamps to the month end, so 31 January plus 1 month gives the last
                     ' day of February.
                     dteUseByDate = dteMfgDate.AddMonths(lNoOfIntervals)
-                Case clsProductVar.PRODUCTINTERVAL.WEEK
+                Case EnumIntervalType.WEEK
                     ' Each week counts as 7 days, so 3 weeks adds 21 days.
                     dteUseByDate = dteMfgDate.AddDays(lNoOfIntervals * 7)
-                Case clsProductVar.PRODUCTINTERVAL.YEAR
+                Case EnumIntervalType.YEAR
                     dteUseByDate = dteMfgDate.AddYears(lNoOfIntervals)
             End Select
         Catch ex As Exception

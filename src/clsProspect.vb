@@ -323,7 +323,7 @@ Public Class clsProspect
                 ' yet, so a lookup that yields 0 is repeated on every call.
                 _lLockTypeID = CLng(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", _
                             SearchParam_Types.NumField1, _
-                            ParameterTypes.CRM, _
+                            eRecordLockType.CRM, _
                             SearchParam_SortByTypes.Code))
             End If
 

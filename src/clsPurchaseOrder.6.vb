@@ -108,7 +108,7 @@ Partial Public Class clsPurchaseOrder
                 ' parameters once, cached in the shared fields, and read again only while it
                 ' is still zero.
                 If _lLockTypeID = Nothing Then
-                    _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.Code, Enums.ParameterTypes.PurchaseOrder, SearchParam_SortByTypes.ID))
+                    _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.Code, eRecordLockType.PurchaseOrder, SearchParam_SortByTypes.ID))
                     _sLockTypeDesc = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.ID, _lLockTypeID, SearchParam_SortByTypes.Description)
                 End If
                 recPurchaseOrderLock = clsRecordLock.Populate(_lLockTypeID, lPurchaseOrderID, typConnection)
@@ -229,7 +229,7 @@ Partial Public Class clsPurchaseOrder
             ' Unlike CancelPurchaseOrder, the lock is checked and taken even when bWithinTxn
             ' is True; only the transaction is left to the caller.
             If _lLockTypeID = Nothing Then
-                _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.Code, Enums.ParameterTypes.PurchaseOrder, SearchParam_SortByTypes.ID))
+                _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.Code, eRecordLockType.PurchaseOrder, SearchParam_SortByTypes.ID))
                 _sLockTypeDesc = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.ID, _lLockTypeID, SearchParam_SortByTypes.Description)
             End If
             recPurchaseOrderLock = clsRecordLock.Populate(_lLockTypeID, lPurchaseOrderID, typConnection)

@@ -612,12 +612,12 @@ Public Class clsRMS_PickPutaway
        If typTransfer.Status = eRMS_TransferStatus.PickTransfer Then
          sSQL += " UPDATE [RMS_Transfers] " & vbNewLine
          sSQL += " SET " & vbNewLine
-         sSQL += "  [Status] = " & eTransferStatus.PutawayTransfer & vbNewLine
+         sSQL += "  [Status] = " & eRMS_TransferStatus.PutawayTransfer & vbNewLine
          sSQL += " WHERE [ID] = " & typTransfer.ID & vbNewLine
        Else
          sSQL += " UPDATE [RMS_Transfers] " & vbNewLine
          sSQL += " SET " & vbNewLine
-         sSQL += "  [Status] = " & eTransferStatus.Completed & vbNewLine
+         sSQL += "  [Status] = " & eRMS_TransferStatus.Completed & vbNewLine
          sSQL += ", [UserID] = " & typConnection.chlHandler.UserID & vbNewLine
          ' Now is read when the text is built, not when the statement runs.
          sSQL += ", [CompletionDate] = " & typConnection.dbcConnector.Date2SQL(Now) & vbNewLine
@@ -682,7 +682,7 @@ Public Class clsRMS_PickPutaway
 
        sSQL += " UPDATE [RMS_Transfers] " & vbNewLine
        sSQL += " SET " & vbNewLine
-       sSQL += "  [Status] = " & eTransferStatus.Cancelled & vbNewLine
+       sSQL += "  [Status] = " & eRMS_TransferStatus.Cancelled & vbNewLine
        sSQL += " WHERE [ID] = " & typPickPutaway.PickTypeID & vbNewLine
 
        sSQL += " UPDATE [RMS_Transfers] " & vbNewLine

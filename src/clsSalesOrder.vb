@@ -478,7 +478,7 @@ Partial Public Class clsSalesOrder
             If UpdateSalesOrder Then UpdateSalesOrder = clsPalletTracking.SaveDocumentPalletTrackingRecords(ePalletTrackingReferenceType.SalesOrder, typSalesOrder.ID, typSalesOrder.PalletTrackingLines, typConnection)
 
             'Creates a corresponding Purchase Order to support stock needed for this sales order When it is entered/confirmed
-            If (UpdateSalesOrder AndAlso Not bDespatch) And typSalesOrder.FinancialStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrderFinancialStatus.Open, ManageParameters.ReturnTypes.ID, False) AndAlso typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Confirmed, ManageParameters.ReturnTypes.ID, False) Then
+            If (UpdateSalesOrder AndAlso Not bDespatch) And typSalesOrder.FinancialStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Open, ManageParameters.ReturnTypes.ID, False) AndAlso typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Confirmed, ManageParameters.ReturnTypes.ID, False) Then
                 ' A replenishment purchase order is made only when the order is not being
                 ' despatched, is financially Open and is physically Confirmed.
                 UpdateSalesOrder = UpdateReplenishPurchaseOrder(typSalesOrder, typConnection)

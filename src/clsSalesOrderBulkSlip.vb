@@ -381,7 +381,7 @@ Public Class clsSalesOrderBulkSlip
 
             ' The lock type is resolved once, for the sales order screen, and used for every
             ' order.
-            lngRecordLock = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(frmRecordLockDialog.elScreenID.SalesOrders))
+            lngRecordLock = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(eRecordLockType.SalesOrder))
 
             For Each lOrderID As Long In lstOrders
                 ' Any result other than False counts as locked, including an Error result.

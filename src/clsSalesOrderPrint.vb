@@ -218,7 +218,7 @@ Public Class clsSalesOrderPrint
                 ' across jobs and a job can pass the limit. Example: a limit of 10 and invoices of
                 ' 4, 4 and 3 pages send one job of 11.
                 If asPages.Length >= iPageLimit Then
-                    prvPreview.PrintToPrinter(asPages, , pstPrinterSettings, hstImages)
+                    prvPreview.PrintToPrinter(asPages, Nothing, pstPrinterSettings, hstImages)
                     If PrintPreview.SuppressErrors Then
                         If PrintPreview.ErrorException IsNot Nothing Then
                             typConnection.chlHandler.LogError(System.Reflection.MethodBase.GetCurrentMethod.Name, PrintPreview.ErrorException.ToString)
@@ -524,7 +524,7 @@ HasError:
             ' Looked up once. GetHeader compares Type_InvCred with it to choose the
             ' adjustment-note titles and labels.
             If _lCreditNoteTypeID = 0 Then
-                _lCreditNoteTypeID = Val(_typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, CStr(InvoiceRecordType.CreditNote), SearchParam_SortByTypes.ID))
+                _lCreditNoteTypeID = Val(_typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, CStr(eInvoiceRecordType.CreditNotes), SearchParam_SortByTypes.ID))
             End If
 
             Dim lGLAccountRounding As Long = Val(_typDefaultValueVar_POS.GetValue("GLACCOUNT_ROUNDING", clsDefaultValueVar.EnumReturnValue.DefaultValue))
@@ -590,7 +590,7 @@ HasError:
                     ' RecordDate. No row leaves the balance at 0.
                     sSQL = "SELECT TOP 1 ClosingBalanceAmount FROM FMS_DebtorTransaction WHERE DocumentTypeID = "
                     Dim iInvoiceRecordType As Integer = clsParamVar.GetEnum(_typConnection, ICS_Enums.enumParameters.INVOICE_RECORD_TYPE, _typInvoice.Type_InvCred, ManageParameters.ReturnTypes.NumField1)
-                    If iInvoiceRecordType = InvoiceRecordType.CreditNote Then
+                    If iInvoiceRecordType = eInvoiceRecordType.CreditNotes Then
                         sSQL &= clsParamVar.GetID(_typConnection, ICS_Enums.enumParameters.DOCUMENT_REF_TYPE, 4, ManageParameters.ReturnTypes.NumField1)
                     Else
                         sSQL &= clsParamVar.GetID(_typConnection, ICS_Enums.enumParameters.DOCUMENT_REF_TYPE, 1, ManageParameters.ReturnTypes.NumField1)

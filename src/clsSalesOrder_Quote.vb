@@ -1034,9 +1034,9 @@ Public Class clsSalesOrder_Quote
 			' The status IDs are looked up only on the first call. A zero cancelled status ID
 			' triggers the lookup again.
 			If _lCancelledOpStatusID = 0 Then
-				_lCancelledOpStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", SearchParam_Types.NumField1, SalesOrderPhysicalStatusType.Cancelled, SearchParam_SortByTypes.ID)
-				_lCancelledFinStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, SalesOrderFinStatusType.Cancelled, SearchParam_SortByTypes.ID)
-				_lPricedFinStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, SalesOrderFinStatusType.Priced, SearchParam_SortByTypes.ID)
+				_lCancelledOpStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", SearchParam_Types.NumField1, eSalesOrdPhysicalStatus.Cancelled, SearchParam_SortByTypes.ID)
+				_lCancelledFinStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, eSalesOrdFinancialStatus.Cancelled, SearchParam_SortByTypes.ID)
+				_lPricedFinStatusID = typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", SearchParam_Types.NumField1, eSalesOrdFinancialStatus.Priced, SearchParam_SortByTypes.ID)
 			End If
 
 			'Check that it is valid to set this sales order as status cancelled 

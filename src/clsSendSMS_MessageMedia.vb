@@ -339,7 +339,7 @@ Public Class clsSendSMS_MessageMedia
             End If
 
             'do sendmail without attachement
-            lngEmailSetup = Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", SearchParam_Types.NumField1, Notification_Advice_Type.SMSDeliveryFailure, SearchParam_SortByTypes.ID))
+            lngEmailSetup = Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", SearchParam_Types.NumField1, eEmailingType.SMSFailureEmail, SearchParam_SortByTypes.ID))
             With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lngEmailSetup)
                 sProfileName = .Description
                 sSMTP_Server = .TextField1

@@ -2301,7 +2301,7 @@ Public Class clsServerQueue
             Dim lCustomerOrderID As Long
             Dim typCustOrderLine As cls_CustomerOrderLine
 
-            Dim lReAllocateRecordLock As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", ProcessTypes.ReAllocateReservedStock, ReturnTypes.NumField1, False)
+            Dim lReAllocateRecordLock As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.ReAllocateReservedStock, ReturnTypes.NumField1, False)
             For Each rowTopOrder As DataRow In dtsCustomerOrde.Tables(0).Rows
                 lCustomerOrderID = CLng(rowTopOrder.Item("ID"))
                 typCustomerOrder = clsCustomerOrder.GetCustomerOrder(lCustomerOrderID, typConnection, False)

@@ -27,6 +27,20 @@ Public Class clsStockOrder
     ''' </summary>
     Private Shared _typStockOrderDefaults As clsDefaultValueVar
 
+    ''' <summary>Field names of the default values (std) and client preferences (CP) read here.</summary>
+    Private Const stdSTOCKORD_SEND_EMAIL As String = "STOCKORD_SEND_EMAIL"
+    Private Const stdSTOCK_USE_SHIPPING_UOM As String = "STOCK_USE_SHIPPING_UOM"
+    Private Const stdUSE_PICKUP_DATE As String = "USE_PICKUP_DATE"
+    Private Const stdSTOCKORD_USE_COMMON_NUMBER As String = "STOCKORD_USE_COMMON_NUMBER"
+    Private Const stdSO_POPULATE_PALLET_SPACES As String = "SO_POPULATE_PALLET_SPACES"
+    Private Const stdPICKUP_DATE_OPTIONAL As String = "PICKUP_DATE_OPTIONAL"
+    Private Const stdCONS_USE_COMMON_NUMBER As String = "CONS_USE_COMMON_NUMBER"
+    Private Const CP_STOCK_USE_PACKAGES As String = "STOCK_USE_PACKAGES"
+    Private Const CP_STOCKRET_USE_COMMON_NUMBER As String = "STOCKRET_USE_COMMON_NUMBER"
+    Private Const CP_STOCKORD_USE_COMMON_NUMBER As String = "STOCKORD_USE_COMMON_NUMBER"
+    Private Const CP_SHOW_COST_PRICE As String = "SHOW_COST_PRICE"
+    Private Const CP_DEFAULT_SERVICE As String = "DEFAULT_SERVICE"
+
 #Region "Get Details"
 
     ''' <summary>
@@ -823,7 +837,7 @@ Public Class clsStockOrder
             Dim typPickupDeliveryArea As cls_PickupDeliveryArea
             Dim lSenderAreaID As Int64
             Dim typPrincipal As cls_WMS_Principal
-            Dim typPostCodeToDeliveryArea As cls_TMS_PostcodeToDeliveryArea
+            Dim typPostCodeToDeliveryArea As cls_PostCodeToDeliveryArea
             Dim typDefaultValues_Consignment As clsDefaultValueVar = Nothing
             Dim typDefaultValues_StockDirectReceipt As clsDefaultValueVar = Nothing
 

@@ -1459,7 +1459,7 @@ Public Class clsStocktake
                 ' One queue row is written for the whole release, with ReferenceID 0 rather than
                 ' an order ID.
                 sSQLString &= "   INSERT INTO ServerQueue(ReferenceTypeEnum, ReferenceID, UserID, LogWhen, ActionEnum) "
-                sSQLString &= "   VALUES(" & clsServerCacheEvents.enumReferenceTypes.CustomerOrder & ", 0"
+                sSQLString &= "   VALUES(" & eServerQueueReferenceType.CustomerOrder & ", 0"
                 sSQLString &= ", " & typConnection.chlHandler.UserID & ", GetDate(), " & clsServerCacheEvents.enumServerActionToTake.DoNothing & ") " & vbNewLine
 
             End If
@@ -2097,7 +2097,7 @@ Public Class clsStocktake
             Dim sWarehousePrefix As String = clsWarehouse.GetOrderNumberPrefix_IfUsed(typStocktake.WarehouseID, typConnection)
             Dim sSnapNoVar As String = " @StocktakeNo "
             sSQLString &= "DECLARE " & sSnapNoVar & " AS NVarchar(50) " & vbNewLine
-            sSQLString &= " SET " & sSnapNoVar & " = (" & clsCommonFunctions.GenerateNumber(typConnection, clsAllocationNumberVar.STOCKTAKE, sWarehousePrefix) & ")" & vbNewLine
+            sSQLString &= " SET " & sSnapNoVar & " = (" & clsCommonFunctions.GenerateNumber(typConnection, clsAutoNumber.STOCKTAKE, sWarehousePrefix) & ")" & vbNewLine
 
             With typStocktake
                 sSQLString &= " INSERT INTO [Stocktake] "

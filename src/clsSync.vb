@@ -67,7 +67,7 @@ Public Class clsSync
             Return syncResult
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -251,7 +251,7 @@ Public Class clsSync
             Return syncResult
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
     End Function
@@ -323,7 +323,7 @@ Public Class clsSync
             Return sbSyncSQL.ToString
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
     End Function
@@ -406,7 +406,7 @@ Public Class clsSync
 
             Return sbSyncSQL.ToString
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -479,7 +479,7 @@ Public Class clsSync
 
             Return stbSQL.ToString
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -503,7 +503,7 @@ Public Class clsSync
 
             Return v2.Replace("'", "''")
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -550,7 +550,7 @@ Public Class clsSync
 
             Return output
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -594,7 +594,7 @@ Public Class clsSync
 
             Return syncResultList
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -632,7 +632,7 @@ Public Class clsSync
             Return syncResult
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -642,7 +642,7 @@ Public Class clsSync
             typConnection.dbcConnector.ExecSQL(strSQL)
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -654,7 +654,7 @@ Public Class clsSync
             typConnection.dbcConnector.ExecSQL(strSQL)
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -664,7 +664,7 @@ Public Class clsSync
             typConnection.dbcConnector.ExecSQL(strSQL)
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -674,7 +674,7 @@ Public Class clsSync
             typConnection.dbcConnector.ExecSQL(strSQL)
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -684,7 +684,7 @@ Public Class clsSync
             typConnection.dbcConnector.ExecSQL(strSQL)
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -703,7 +703,7 @@ Public Class clsSync
             Return serverDBVersion
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             Return 0
         End Try
 
@@ -733,7 +733,7 @@ Public Class clsSync
 
             Return syncResult
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -754,7 +754,7 @@ Public Class clsSync
 
             Return dsReferenceParams
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
     End Function
@@ -827,7 +827,7 @@ Public Class clsSync
 
             Return syncResult
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
@@ -842,7 +842,7 @@ Public Class clsSync
             GetReferenceParams = GetReferenceParams(typConnection, Nothing)
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
     End Function
@@ -904,7 +904,7 @@ Public Class clsSync
             GetReferenceParams = dtParamsRefdByOtherTables
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
     End Function
@@ -926,7 +926,7 @@ Public Class clsSync
 
             Return sbPartKeys.ToString.TrimEnd(ControlChars.CrLf)
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 

@@ -428,7 +428,7 @@ Partial Public Class clsTMS_Manifest
             sSQL &= "   SET ActualPickupDate = ISNULL(ActualPickupDate, GetDate()) " & vbNewLine
             ' PickupDate is overwritten only when the consignment default matches the numeric
             ' value of the Yes setting.
-            If _typConsignmentDefaults.GetValue_DefaultValue("USE_ACTUAL_PICKUP_DELIVERY_DATES") = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnCode)) Then
+            If _typConsignmentDefaults.GetValue_DefaultValue("USE_ACTUAL_PICKUP_DELIVERY_DATES") = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.Code)) Then
                 sSQL &= "  , PickupDate = ISNULL(ActualPickupDate, GetDate()) " & vbNewLine
             End If
             sSQL &= " FROM TMS_ManifestLine AS MTRK " & vbNewLine

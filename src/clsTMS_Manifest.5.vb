@@ -144,8 +144,8 @@ Partial Public Class clsTMS_Manifest
 
             ' The planning row and the manifest line get different statuses: NotDelivered for
             ' the planning row and OnManifestNDel for the line.
-            strNewTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", TrackingStatus_Enums.ConsignmentStatus.NotDelivered)
-            strNewManTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", TrackingStatus_Enums.ConsignmentStatus.OnManifestNDel)
+            strNewTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.NotDelivered)
+            strNewManTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.OnManifestNDel)
 
             ' Every statement below uses strWhere. The delete, the planning update and the
             ' line update therefore act only on the listed lines, and only while their status
@@ -154,9 +154,9 @@ Partial Public Class clsTMS_Manifest
             strWhere &= " MTRK.ID IN (" & String.Join(",", lstManifestLineID) & ")" & vbNewLine
             strWhere &= " AND " & vbNewLine
             'Accept only if the line is in any of these status. Other not allow
-            strWhere &= " MTRK.LineStatusID IN (" & clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.Active)
-            strWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.PickedUpEmpty)
-            strWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.OnManifestReturning) & ")"
+            strWhere &= " MTRK.LineStatusID IN (" & clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Active)
+            strWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.PickedUpEmpty)
+            strWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.OnManifestReturning) & ")"
 
             '----------- Delete transaction --------------------------------------
             strSQL &= " DELETE "
@@ -223,10 +223,10 @@ Partial Public Class clsTMS_Manifest
 
             ' Scheduled is used twice. It is one of the accepted line statuses and also the
             ' status written to the previous planning row.
-            strNewTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.Scheduled)
-            strLineStatus = clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.UnableToPickup)
-            strNewStatus = clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.PickupInProgress)
-            strNewManTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.OnManifestUTP)
+            strNewTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Scheduled)
+            strLineStatus = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.UnableToPickup)
+            strNewStatus = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.PickupInProgress)
+            strNewManTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.OnManifestUTP)
 
             strWhere = " WHERE " & vbNewLine
             strWhere &= " MTRK.ID IN (" & String.Join(",", lstManifestLineID) & ")" & vbNewLine
@@ -286,15 +286,15 @@ Partial Public Class clsTMS_Manifest
             Dim strNewManTrackStatusID As String = ""
             Dim strWhere As String = ""
 
-            strNewTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.Returning)
-            strNewManTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.OnManifestReturning)
+            strNewTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Returning)
+            strNewManTrackStatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.OnManifestReturning)
 
             strWhere = " WHERE " & vbNewLine
             strWhere &= " MTRK.ID IN (" & String.Join(",", lstManifestLineID) & ")" & vbNewLine
             strWhere &= " AND " & vbNewLine
             'Accept only if the line is in any of these status. Other not allow
-            strWhere &= " MTRK.LineStatusID IN (" & clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.Active)
-            strWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", ConsignmentStatus.PickedUpEmpty) & ")"
+            strWhere &= " MTRK.LineStatusID IN (" & clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Active)
+            strWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.PickedUpEmpty) & ")"
             '----------- Delete transaction --------------------------------------
             strSQL &= " DELETE "
             strSQL &= "   [NXT] " & vbNewLine

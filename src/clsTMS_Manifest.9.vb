@@ -28,7 +28,7 @@ Partial Public Class clsTMS_Manifest
             End If
 
             'Get all consignments on the manifest - where the actual consignment delivery date <> order delivery date then update the consignment delivery date to the order delivery date
-            If typManifest.StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", TMSDBEnums.ManifestStatus.Complete) Then
+            If typManifest.StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", e_ManifestStatus.Completed) Then
                 UpdateDocumentDeliveryDates = True
                 Return UpdateDocumentDeliveryDates
             End If
@@ -378,7 +378,7 @@ Partial Public Class clsTMS_Manifest
             typManifest = clsTMS_Manifest.GetTMS_Manifest(lngManifestID, typConnection, True)
             ' set all lines with a status of 'Tracking' to 'Active'
             Select Case clsParamVar.GetEnum(typConnection, "MANIFEST_STATUS", CLng(typManifest.StatusID))
-                Case TMSDBEnums.ManifestStatus.InTransit, TMSDBEnums.ManifestStatus.Complete, TMSDBEnums.ManifestStatus.Cancelled, TMSDBEnums.ManifestStatus.Closed
+                Case e_ManifestStatus.InTransit, e_ManifestStatus.Completed, e_ManifestStatus.Cancelled, e_ManifestStatus.Closed
                     Return True
             End Select
             ' The manifest lock is removed outside the transaction. It stays removed even if a
@@ -417,7 +417,7 @@ Partial Public Class clsTMS_Manifest
                 ' The actual start is when the queue is processed, not when the handheld
                 ' request was made.
                 typManifest.ActStartDateTime = Now
-                typManifest.StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", TMSDBEnums.ManifestStatus.InTransit)
+                typManifest.StatusID = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", e_ManifestStatus.InTransit)
                 'dont pass a DataRow - use the manifest record to write the record when updating the index
                 strSQL = GetSQL_Update_TMS_Manifest(typManifest, typConnection, False)
                 bTransactionOK = typConnection.dbcConnector.ExecTransaction(strSQL)
@@ -425,7 +425,7 @@ Partial Public Class clsTMS_Manifest
 
             If bTransactionOK Then
                 ' Every vehicle linked to the manifest is marked Available.
-                lngVehicleStatusID = clsParamVar.GetID(typConnection, "VEHICLE_STATUS", TMSDBEnums.VehicleStatus.Available)
+                lngVehicleStatusID = clsParamVar.GetID(typConnection, "VEHICLE_STATUS", eFleetStatus.Available)
                 strSQL = " UPDATE [Fleet] "
                 strSQL = strSQL & " SET [FleetStatusID] = " & lngVehicleStatusID & vbNewLine
                 strSQL = strSQL & " FROM TMS_ManifestFleet "

@@ -307,7 +307,7 @@ Public Class clsTMS_ThirdPartyInvoice
             Dim document As New iTextSharp.text.Document(reader.GetPageSizeWithRotation(1))
             Dim copy As PdfWriter = PdfWriter.GetInstance(document, sjz)
 
-            copy.SetPdfVersion(PdfWriter.PDF_VERSION_1_4)
+            copy.SetPdfVersion(PdfWriter.PdfVersion14)
             document.Open()
 
             Dim cb As PdfContentByte = copy.DirectContent

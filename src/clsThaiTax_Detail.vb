@@ -45,20 +45,20 @@ Public Class clsThaiTax_Detail
             If _lDocRefTypeID_Invoice = 0 Then
                 _lDocRefTypeID_Invoice = _
                 typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, _
-                                                       eDocumentRefType.Invoice, SearchParam_SortByTypes.NumField1)
+                                                       eDocumentReferenceType.Debtor_Invoice, SearchParam_SortByTypes.NumField1)
                 _lDocRefTypeID_CreditNote = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, _
-                                                       eDocumentRefType.CreditNote, SearchParam_SortByTypes.NumField1)
+                                                       eDocumentReferenceType.Credit, SearchParam_SortByTypes.NumField1)
                 _lDocRefTypeID_PromptPayment = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, _
-                                                       eDocumentRefType.PromptPayment, SearchParam_SortByTypes.NumField1)
+                                                       eDocumentReferenceType.PromptPayment, SearchParam_SortByTypes.NumField1)
                 _lRecordTypeCreditNote = _
                 typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, _
-                                                       eRecordTypes_CreditNote.CreditNote, SearchParam_SortByTypes.NumField1)
+                                                       eInvoiceRecordType.CreditNotes, SearchParam_SortByTypes.NumField1)
                 _lRecordTypeServiceInvoice = _
                 typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, _
-                                                       eRecordTypes_CreditNote.Service_Invoice, SearchParam_SortByTypes.NumField1)
+                                                       eInvoiceRecordType.ServiceInvoice, SearchParam_SortByTypes.NumField1)
                 _lRecordTypeServiceCreditNote = _
                 typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", SearchParam_Types.NumField1, _
-                                                       eRecordTypes_CreditNote.Service_CreditNote, SearchParam_SortByTypes.NumField1)
+                                                       eInvoiceRecordType.ServiceCreditNote, SearchParam_SortByTypes.NumField1)
             End If
 
             ' The BAS variables object is built only once, from the first connection that reaches

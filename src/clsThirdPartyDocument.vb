@@ -464,7 +464,7 @@ Public Class clsThirdPartyDocument
             If sPathAndFileName = "" Then sPathAndFileName = "C:\Temp\TPI" & typThirdPartyDocument.InvoiceNumber & ".pdf"
             If IO.File.Exists(sPathAndFileName) Then ThirdPartyInvoicePDF = True
             ' Create The PDF
-            Dim ics As New ICS_Forms.clsICSForms(typConnection, Nothing, enumICSFormsReportItem.ThirdPartyInvoice)
+            Dim ics As New clsICSForms(typConnection, Nothing, enumICSFormsReportItem.ThirdPartyInvoice)
             ' The report is filtered by the document ID, so the document must be saved before this
             ' is called.
             ics.Criteria.Item("ID") = typThirdPartyDocument.ID

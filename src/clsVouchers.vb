@@ -70,7 +70,7 @@ Populate_Vouchers_Exit:
             If bError = True Then
                 typVoucherTxn.VoucherID = typVouchers.ID
                 typVoucherTxn.TxnDate = Now()
-                typVoucherTxn.TxnType = enumTxn.eTxnType.eTxnType_VoucherUpdated
+                typVoucherTxn.TxnType = eVoucherTxnType.Changed
                 ' Creation and editing carry no source document, so TxnTypeID and TxnValue are
                 ' 0.
                 typVoucherTxn.TxnTypeID = 0
@@ -137,7 +137,7 @@ UpdateVouchers_Exit:
             If bError = True Then
                 typVoucherTxn.VoucherID = typVouchers.ID
                 typVoucherTxn.TxnDate = Now()
-                typVoucherTxn.TxnType = enumTxn.eTxnType.eTxnType_VoucherCreated
+                typVoucherTxn.TxnType = eVoucherTxnType.Created
                 typVoucherTxn.TxnTypeID = 0
                 typVoucherTxn.TxnValue = 0
                 typVoucherTxn.UserID = typVouchers.UserID
@@ -438,7 +438,7 @@ GetVoucherNo_Exit:
                 '** Create VoucherTxn
                 typVoucherTxn.VoucherID = lVoucherID
                 typVoucherTxn.TxnDate = Now()
-                typVoucherTxn.TxnType = enumTxn.eTxnType.eTxnType_VoucherActivated
+                typVoucherTxn.TxnType = eVoucherTxnType.Activated
                 ' TxnTypeID carries the ID of the sales order that sold the voucher. The other
                 ' transaction types in this class leave it 0.
                 typVoucherTxn.TxnTypeID = typSalesOrder.ID
@@ -506,7 +506,7 @@ GetVoucherNo_Exit:
                 '** Create VoucherTxn
                 typVoucherTxn.VoucherID = lVoucherID
                 typVoucherTxn.TxnDate = Now()
-                typVoucherTxn.TxnType = enumTxn.eTxnType.eTxnType_VoucherCanceled
+                typVoucherTxn.TxnType = eVoucherTxnType.Cancelled
                 typVoucherTxn.TxnTypeID = 0
                 ' The voucher was read before the UPDATE zeroed it, so this records the
                 ' balance written off. A remaining value of 35 logs a transaction of -35.

@@ -275,7 +275,7 @@ Public Class clsWMS_StockRevaluation
                 ' The document-type test sits in the ON clause so the LEFT JOIN keeps revaluations
                 ' with no distribution row. Moved to WHERE, those rows would be dropped. Several
                 ' distribution rows for one revaluation repeat it.
-                sSQL &= " LEFT JOIN WMS_StockDistribution ON WMS_StockDistribution.DocumentType = " & StockDistributionDocumentType.StockRevaluation
+                sSQL &= " LEFT JOIN WMS_StockDistribution ON WMS_StockDistribution.DocumentType = " & eStockDistributionType.StockRevaluation
                 sSQL &= " AND WMS_StockDistribution.DocumentID = WMS_StockRevaluation.ID "
             End If
 

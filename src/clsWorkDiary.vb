@@ -283,7 +283,7 @@ Public Class clsWorkDiary
                 End If
 
                 ' Any BFMFlag value other than BFM is validated under the standard scheme.
-                If typWorkDiary.BFMFlag = clsTMS_WorkDiary.eSchemeFlag.BFM Then
+                If typWorkDiary.BFMFlag = DBConnector.YesNoType.Yes Then
                     eScheme = eFatigueScheme.BFM
                 Else
                     eScheme = eFatigueScheme.STD

@@ -2122,7 +2122,7 @@ Public Class cls_DataMap
                         iStartPos = 0
                     End If
 
-                    sValue = ""
+                    sValue = "" : alValueFieldNames = Nothing
                     iEndPos = sInputLine.IndexOf("(")
 
                     If iEndPos = iStartPos Then

@@ -332,7 +332,7 @@ Public Class clsVoucherTxn
         Try
 
             typOut.VoucherID = typCashReceiptHeader.VoucherID
-            typOut.TxnType = eVoucherTxnType.CashReceipt '3
+            typOut.TxnType = eVoucherTxnType.Payment '3
             ' TxnTypeID links back to the cash receipt header that produced the transaction.
             typOut.TxnTypeID = typCashReceiptHeader.ID
             ' A cash receipt is stored as a negative transaction. For example, a TotalAmount of 50

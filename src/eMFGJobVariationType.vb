@@ -3,4 +3,6 @@
 ''' </summary>
 Public Enum eMFGJobVariationType
     Invalid = 0
+    Exchange = 1
+    Substitute = 2
 End Enum

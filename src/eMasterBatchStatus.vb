@@ -8,4 +8,6 @@ Public Enum eMasterBatchStatus
     InProgress = 4
     Completed = 5
     Cancelled = 6
+    ChildWIP = 7
+    Entered = 8
 End Enum

@@ -7,4 +7,5 @@ Public Enum eRMS_TransferStatus
     Receipted = 3
     Completed = 4
     Cancelled = 5
+    PutawayTransfer = 6
 End Enum

@@ -13,4 +13,11 @@ Public Enum eRecordLockType
     Job_MFG = 234
     BatchPickJob = 235
     Creditor = 236
+    FML_MasterBatch = 237
+    FML_BatchCard = 238
+    WorkCentreBusyScheduling = 239
+    WorkCentreEdit = 240
+    ReAllocateReservedStock = 241
+    PurchaseOrder = 242
+    CRM = 243
 End Enum

@@ -7,4 +7,5 @@ Public Enum eSalesOrdFinancialStatus
     NonInvoiceable = 3
     Invoiced = 4
     Cancelled = 5
+    Open = 6
 End Enum

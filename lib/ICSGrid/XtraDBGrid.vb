@@ -23,6 +23,7 @@ Public Class XtraDBGrid
     Public Property NextControl As Control
     Public Property PreviousControl As Control
     Public Property ShowTopRow As Long
+    Public Property SelectFullRow As Boolean
 
     Public Sub New()
         ContextMenuStrip = _menu.Menu

@@ -40,6 +40,12 @@ Namespace Utils
         Public Property Font As Font
         Public ReadOnly Property TextOptions As New TextOptions
         Public Property Options As New AppearanceOptions
+        ''' <summary>The text's horizontal alignment, as set in TextOptions.</summary>
+        Public ReadOnly Property HAlignment As HorzAlignment
+            Get
+                Return TextOptions.HAlignment
+            End Get
+        End Property
     End Class
 
     Public Class AppearanceOptions

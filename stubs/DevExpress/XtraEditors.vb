@@ -20,6 +20,10 @@ Namespace XtraEditors.Repository
         Inherits RepositoryItemTextEdit
     End Class
 
+    Public Class RepositoryItemCheckEdit
+        Inherits RepositoryItem
+    End Class
+
     Public Class RepositoryItemComboBox
         Inherits RepositoryItemTextEdit
         Public ReadOnly Property Items As New Controls.ComboBoxItemCollection
@@ -100,6 +104,7 @@ Namespace XtraEditors
     ''' <summary>A date editor.</summary>
     Public Class DateEdit
         Inherits DateTimePicker
+        Public ReadOnly Property Properties As New Repository.RepositoryItemDateEdit
         Public Property EditValue As Object
             Get
                 Return Value
@@ -117,6 +122,33 @@ Namespace XtraEditors
                 Value = v
             End Set
         End Property
+    End Class
+
+    ''' <summary>A time editor.</summary>
+    Public Class TimeEdit
+        Inherits DateTimePicker
+        Public ReadOnly Property Properties As New Repository.RepositoryItemTimeEdit
+        Public Sub New()
+            Format = DateTimePickerFormat.Time
+            ShowUpDown = True
+        End Sub
+    End Class
+
+    ''' <summary>A text editor.</summary>
+    Public Class TextEdit
+        Inherits TextBox
+        Public ReadOnly Property Properties As New Repository.RepositoryItemTextEdit
+    End Class
+
+    ''' <summary>A check box editor.</summary>
+    Public Class CheckEdit
+        Inherits CheckBox
+        Public ReadOnly Property Properties As New Repository.RepositoryItemCheckEdit
+    End Class
+
+    ''' <summary>A push button.</summary>
+    Public Class SimpleButton
+        Inherits Button
     End Class
 
     ''' <summary>A drop-down list editor.</summary>

@@ -71,6 +71,9 @@ Namespace XtraGrid
         Public ReadOnly Property Appearance As New Utils.AppearanceObject
         Public Sub New()
         End Sub
+        Public Sub New(condition As FormatConditionEnum)
+            Me.Condition = condition
+        End Sub
         Public Sub New(condition As FormatConditionEnum, column As Columns.GridColumn, tag As Object, val1 As Object)
             Me.Condition = condition
             Me.Column = column
@@ -185,6 +188,8 @@ Namespace XtraGrid
         Public Property DisplayFormat As String = ""
         Public Property SummaryType As Data.SummaryItemType
         Public Property ShowInGroupColumnFooter As Columns.GridColumn
+        ''' <summary>The name of the footer the summary is shown in.</summary>
+        Public Property ShowInGroupColumnFooterName As String = ""
         Public Sub New()
         End Sub
         Public Sub New(summaryType As Data.SummaryItemType, fieldName As String, showInGroupColumnFooter As Columns.GridColumn, displayFormat As String)

@@ -231,8 +231,10 @@ Namespace XtraReports.UI
         ''' <summary>The saved layout this report was loaded from.</summary>
         Public Property Layout As String = ""
 
-        Public Sub LoadLayout(sLayout As String)
-            Layout = sLayout
+        ''' <summary>Loads the layout saved in the stream (read from its start).</summary>
+        Public Sub LoadLayout(stmLayout As IO.Stream)
+            stmLayout.Position = 0
+            Layout = New IO.StreamReader(stmLayout).ReadToEnd()
         End Sub
 
         ''' <summary>The page width; sets PageWidth.</summary>

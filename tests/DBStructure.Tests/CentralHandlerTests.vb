@@ -71,8 +71,9 @@ Public Class CentralHandlerTests
         Dim chlHandler = NewHandler()
         Dim dbcConnector = OpenDatabase(chlHandler)
         dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('STATE', 'NSW', 'New South Wales')")
-        dbcConnector.ExecSQL("INSERT INTO [Param_ML] ([ParamID], [LanguageID], [Code], [Description]) VALUES (1, 2, 'NGS', 'Nueva Gales del Sur')")
-        dbcConnector.ExecSQL("INSERT INTO [Address] ([Address], [StateID], [CountryID], [Latitude], [Longitude]) VALUES ('1 Main St', 1, 0, 0, 0)")
+        Dim lStateID As Long = dbcConnector.Identity
+        dbcConnector.ExecSQL("INSERT INTO [Param_ML] ([ParamID], [LanguageID], [Code], [Description]) VALUES (" & lStateID & ", 2, 'NGS', 'Nueva Gales del Sur')")
+        dbcConnector.ExecSQL("INSERT INTO [Address] ([Address], [StateID], [CountryID], [Latitude], [Longitude]) VALUES ('1 Main St', " & lStateID & ", 0, 0, 0)")
         chlHandler.Language.CurrentLanguageID = 2
 
         ' No LANGCOMBO row: the base table's value.

@@ -32,12 +32,12 @@ Public Class ICS_SecurityTests
         AddUsers(dbc)
 
         Dim typSecurity As New clsSecurity(chlHandler, 1)
-        Dim typUser As cls_User = clsUser.GetUser(1)
+        Dim typUser As ICS_Security.cls_User = ICS_Security.clsUser.GetUser(1)
 
         Assert.Equal("ANNA", typUser.Username)
         Assert.Equal("Anna Berg", typUser.Name)
         Assert.Equal("anna@example.test", typUser.Email)
-        Assert.Equal(12L, clsUser.GetAuthorisationLevelID(1))
+        Assert.Equal(12L, ICS_Security.clsUser.GetAuthorisationLevelID(1))
         Assert.Equal(4L, typUser.DefaultWarehouseID)
         Assert.False(typSecurity.IsSuperUser)
         Assert.True(typSecurity.Permission("MNUPOSMANAGEROVERRIDE"))
@@ -59,7 +59,7 @@ Public Class ICS_SecurityTests
         Assert.True(typSecurity.IsSuperUser)
         Assert.True(typSecurity.Permission("mnuQATouchScreenSupervisor"))
         ' A missing user is an empty one, not an error.
-        Assert.Equal("", clsUser.GetUser(99).Username)
+        Assert.Equal("", ICS_Security.clsUser.GetUser(99).Username)
         Assert.Equal("", chlHandler.GetMessageHistory())
     End Sub
 
@@ -68,7 +68,7 @@ Public Class ICS_SecurityTests
         Dim dbc As DBConnector.SQLServer = Nothing
         Dim chlHandler = SignIn(dbc)
         AddUsers(dbc)
-        Dim typLookup As New clsUser
+        Dim typLookup As New ICS_Security.clsUser
 
         Dim lID As Long = 1, sCode As String = "", sName As String = ""
         Assert.True(typLookup.GetDetails(lID, sCode, sName, "", "", 1, chlHandler))

@@ -50,7 +50,7 @@ Public Class PricingTests
                 Next
             End If
         End With
-        Dim sSQL As String = clsPricing.GetSQL_SavePricing(typPricing, chlHandler, Nothing, False)
+        Dim sSQL As String = Pricing.clsPricing.GetSQL_SavePricing(typPricing, chlHandler, Nothing, False)
         Assert.True(chlHandler.DatabaseObject.ExecSQL(sSQL), sSQL)
     End Sub
 
@@ -79,7 +79,7 @@ Public Class PricingTests
         Assert.Null(Search(typCode, 7, #12/31/2023#))
 
         Dim typDebtorSearch As New cls_PricingSearch With {.PricingCodeID = lCode, .PricingTableID_1 = 7, .SearchDate = #3/1/2024#}
-        Assert.Equal(TrueFalseErrorType.True, clsPricing.GetDebtorPricingValues(typDebtorSearch, chlHandler, Nothing))
+        Assert.Equal(TrueFalseErrorType.True, Pricing.clsPricing.GetDebtorPricingValues(typDebtorSearch, chlHandler, Nothing))
         Assert.Equal(9D, typDebtorSearch.FixedValue)
         Assert.Equal("", chlHandler.GetMessageHistory())
     End Sub

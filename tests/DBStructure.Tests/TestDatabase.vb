@@ -42,4 +42,18 @@ Public Module TestDatabase
         Return sFile
     End Function
 
+    ''' <summary>
+    ''' Opens a fresh database (or the one given) and joins the connector, handler, multilingual
+    ''' processor and parameters as the suite's programs do, with message boxes suppressed.
+    ''' </summary>
+    Public Function Connect(Optional ByVal sDatabaseFile As String = Nothing) As clsConnectionVars
+        Dim dbcConnector As New DBConnector.SQLServer
+        If Not dbcConnector.OpenConnection("localhost", "", If(sDatabaseFile, CreateDatabase()), "", "") Then Throw dbcConnector.GetErrorException()
+        Dim chlHandler As New CentralHandlerLibrary.Handler("DBStructure.Tests", True, 15000, False, Path.Combine(Path.GetTempPath(), "DBStructure.Tests.log"), "1.0")
+        chlHandler.DatabaseObject = dbcConnector
+        Dim prmParameters As New ManageParameters.clsManageParameters
+        prmParameters.CentralHandler = chlHandler
+        Return clsCommonFunctions.InitialiseConnectionVar(chlHandler, dbcConnector, New Multilingual.Processor, prmParameters)
+    End Function
+
 End Module

@@ -1,0 +1,74 @@
+Imports CentralHandlerLibrary
+
+''' <summary>
+''' The sync jobs on the attributes of cls_SyncConfigProcess: clsSyncConfig reads which members sync
+''' and how their IDs are looked up; clsSync reads rows with each looked-up ID's GUID and writes them
+''' at another site, turning each GUID back into that site's ID.
+''' </summary>
+Public Class SyncTests
+
+    Private Shared Sub Exec(typConnection As clsConnectionVars, sSQL As String, ParamArray values As Object())
+        Dim hshParameters As New Hashtable
+        For i As Integer = 0 To values.Length - 1
+            hshParameters.Add("@p" & i, values(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, hshParameters), sSQL)
+    End Sub
+
+    ''' <summary>Adds a SyncConfig row for the class and reads it as clsSyncConfig's callers do.</summary>
+    Private Shared Function LoadSyncConfig(typConnection As clsConnectionVars, sClassName As String) As cls_SyncConfig
+        Dim gConfig As Guid = Guid.NewGuid
+        Exec(typConnection, "INSERT INTO [SyncConfig] ([ClassName], [GUID], [SyncInterval], [ChunkSizeGET]) VALUES (@p0, @p1, 5, 10)", sClassName, gConfig.ToString)
+        Dim dtConfig As DataTable = typConnection.dbcConnector.GetDataTable(clsSyncConfig.GetSQL_SyncConfigExtra(typConnection, gConfig.ToString))
+        Return clsSyncConfig.GetSyncConfigSingle(typConnection, dtConfig.Rows(0))
+    End Function
+
+    <Fact>
+    Public Sub TheAttributesDecideWhichColumnsSync()
+        Dim typConnection = TestDatabase.Connect()
+        Dim typConfig = LoadSyncConfig(typConnection, "DBStructure.cls_SyncConfigProcess")
+
+        Assert.Equal("SyncConfigProcess", typConfig.TableName)
+        ' Sync:=False members (ID, the display values) stay out; FullMethodName goes under its column
+        ' name; GUID comes from cls_Sync itself.
+        Assert.Equal({"GUID", "HostId", "LastUpdated", "MethodName", "RunModeId", "SequenceNo", "SyncConfigId"},
+                     typConfig.SyncColumns.OrderBy(Function(s) s, StringComparer.Ordinal).ToArray)
+        Dim typHost = typConfig.SyncConfigClassFields.Single(Function(f) f.Name = "HostId")
+        Assert.True(typHost.FieldAttributes.GUIDLookup)
+        Assert.Equal("PARAM", typHost.FieldAttributes.GUIDLookupTable)
+        Assert.Equal("Param.SYNCCONFIG_PROCESS_HOST", typHost.FieldAttributes.DependantClass)
+        Assert.True(typConfig.SyncConfigClassFields.Single(Function(f) f.Name = "GUID").FieldAttributes.SyncKey)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory)
+    End Sub
+
+    <Fact>
+    Public Sub ATypeGivenForSyncTypeOrDependantClassIsKeptAsItsName()
+        Dim typTable = DirectCast(Attribute.GetCustomAttribute(GetType(cls_StocktakeDepartment), GetType(icsSync.cls_Sync.Table)), icsSync.cls_Sync.Table)
+        Assert.Equal("icsSync.cls_Sync", typTable.SyncType)
+        Dim typField = DirectCast(Attribute.GetCustomAttribute(GetType(cls_Till).GetField("BankAccountID"), GetType(icsSync.cls_Sync.Field)), icsSync.cls_Sync.Field)
+        Assert.Equal("DBStructure.cls_FMS_BankAccount", typField.DependantClass)
+    End Sub
+
+    <Fact>
+    Public Sub AGuidLookupSendsTheLookedUpRowsGuid()
+        ' The server: a host Param row and a config that the process row points at.
+        Dim typServer = TestDatabase.Connect()
+        Dim gHost As Guid = Guid.NewGuid
+        Exec(typServer, "INSERT INTO [Param] ([Param], [Code], [NumField1], [GUID]) VALUES ('SYNCCONFIG_PROCESS_HOST', 'SERVER', 2, @p0)", gHost.ToString)
+        Dim lServerHostID As Long = typServer.dbcConnector.Identity
+        Dim typServerConfig = LoadSyncConfig(typServer, "DBStructure.cls_SyncConfigProcess")
+        Dim gProcess As Guid = Guid.NewGuid
+        Exec(typServer, "INSERT INTO [SyncConfigProcess] ([SyncConfigId], [HostId], [RunModeId], [SequenceNo], [MethodName], [GUID], [UpdateDateTimeOffset]) VALUES (1, @p1, 0, 3, 'DBStructure.clsSyncConfig.PostProcessSyncFixScripts', @p0, '2024-05-01 10:00:00 +10:00')", gProcess.ToString, lServerHostID)
+
+        Dim typSync As New clsSync
+        Dim typRead As icsSync.cls_Sync.SyncResult = typSync.GetDataToSync(typServer, typServerConfig, 10, Guid.Empty, New List(Of icsSync.cls_Sync.SyncFilter), Nothing)
+        Assert.True(typRead.IsSuccessful, typRead.Message)
+        Dim drwSent As DataRow = typRead.Data.Tables(0).Rows(0)
+        Assert.Equal(gHost.ToString, drwSent("HostIdGUID").ToString, ignoreCase:=True)
+        Assert.Equal(typServerConfig.GUID.ToString, drwSent("SyncConfigIdGUID").ToString, ignoreCase:=True)
+        Assert.Equal({gProcess}, typRead.SyncResultGUIDs.ToArray)
+
+        Assert.Equal("", typServer.chlHandler.GetMessageHistory)
+    End Sub
+
+End Class
