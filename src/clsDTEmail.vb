@@ -458,7 +458,7 @@ Public Class clsDTEmail
             For Each sFilePath As String In vFiles
                 str = msg.GetStream()
                 str.Type = ADODB.StreamTypeEnum.adTypeText
-                str.LoadFromFile(sFilePath) : str.Flush()
+                str.LoadFromFile(sFilePath)
 
                 For Each att In msg.Attachments
                     ' Any path in the attachment's stated name is dropped. Names that are empty or

@@ -7,8 +7,8 @@ Namespace ADODB
     End Enum
 
     ''' <summary>
-    ''' A stream of bytes. One got from CDO.Message.GetStream holds a copy of the message: changes are
-    ''' local until Flush writes them back to the message.
+    ''' A stream of bytes. One got from CDO.Message.GetStream is the message's source: what is loaded
+    ''' into it becomes the message.
     ''' </summary>
     Public Class Stream
         Private _abData As Byte() = New Byte() {}
@@ -21,13 +21,9 @@ Namespace ADODB
             _abData = abData
         End Sub
 
-        ''' <summary>Replaces the stream's contents with the bytes of the file.</summary>
+        ''' <summary>Replaces the stream's contents, and so the message's, with the bytes of the file.</summary>
         Public Sub LoadFromFile(sFileName As String)
             _abData = IO.File.ReadAllBytes(sFileName)
-        End Sub
-
-        ''' <summary>Writes the contents back to the message the stream came from.</summary>
-        Public Sub Flush()
             If _msgOwner IsNot Nothing Then _msgOwner.Load(_abData)
         End Sub
     End Class

@@ -15,7 +15,7 @@ Namespace CDO
     Public Class Message
         Private _mmsMessage As New MimeMessage
 
-        ''' <summary>A copy of the whole message in wire format; Flush on it loads its contents into this message.</summary>
+        ''' <summary>A copy of the whole message in wire format; loading a file into it loads that file into this message.</summary>
         Public Function GetStream() As ADODB.Stream
             Using mstOut As New System.IO.MemoryStream
                 _mmsMessage.WriteTo(mstOut)
