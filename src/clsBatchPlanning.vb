@@ -431,11 +431,8 @@ Public Class clsBatchPlanning
     Public Function AlignRealSchedule(ByRef decBalance As Decimal, ByVal bUpdateBatchCardLinks As Boolean, ByVal typConnection As clsConnectionVars) As Boolean
         Dim bSuccess As Boolean = False
         Try
-            Dim typBatchCard As cls_FML_BatchCard = clsPlanningCommon.GetBatchCardFromBuffer(_lBatchCardID, _Buffer_BatchCards, typConnection, True)
-            If typBatchCard.ID = 0 Then
-                _alErrorMessages.Add(String.Format("ERROR: Batch Card ID {0} not found", _lBatchCardID) & vbCrLf)
-                Return False
-            End If
+            Dim typBatchCard As cls_FML_BatchCard = GetBatchCard(_lBatchCardID, typConnection)
+            If typBatchCard Is Nothing Then Return False
             If Not CheckLocks(typBatchCard, typConnection) Then Return False
 
             Dim glPlans As List(Of cls_FML_BatchCardPlan) = clsBatchCardPlan.GetFML_BatchCardPlans(" WHERE [BatchCardID] = " & typBatchCard.ID.ToString & " ORDER BY [BatchDateTime], [ID]", typConnection)
@@ -599,11 +596,8 @@ Public Class clsBatchPlanning
     ''' </summary>
     Private Function ConfirmRealSchedule(ByRef decBalance As Decimal, ByVal typConnection As clsConnectionVars) As Boolean
         Try
-            Dim typBatchCard As cls_FML_BatchCard = clsPlanningCommon.GetBatchCardFromBuffer(_lBatchCardID, _Buffer_BatchCards, typConnection, True)
-            If typBatchCard.ID = 0 Then
-                _alErrorMessages.Add(String.Format("ERROR: Batch Card ID {0} not found", _lBatchCardID) & vbCrLf)
-                Return False
-            End If
+            Dim typBatchCard As cls_FML_BatchCard = GetBatchCard(_lBatchCardID, typConnection)
+            If typBatchCard Is Nothing Then Return False
 
             Dim decRequired As Decimal = CDec(typBatchCard.Quantity)
             If _decPrepareForQuantity > 0 Then decRequired = _decPrepareForQuantity
@@ -614,10 +608,7 @@ Public Class clsBatchPlanning
             Dim glPlans As List(Of cls_FML_BatchCardPlan) = clsBatchCardPlan.GetFML_BatchCardPlans(" WHERE [BatchCardID] = " & typBatchCard.ID.ToString & " ORDER BY [BatchDateTime], [ID]", typConnection)
             For Each typPlan As cls_FML_BatchCardPlan In glPlans
                 decPlanned += ToBatchCardUOM(CDec(typPlan.Quantity), typPlan.UOMID, typBatchCard, typConnection)
-                _gldtPlannedStartDates.Add(typPlan.BatchDateTime)
-                _gldtPlannedShiftStart.Add(typPlan.ShiftStartDate)
-                _gldecPlannedDuration.Add(CDec(typPlan.DurationHours))
-                _gltypPlannedShifts.Add(GetShift(typPlan.ShiftID, typConnection))
+                AddPlanned(typPlan.BatchDateTime, typPlan.ShiftStartDate, CDec(typPlan.DurationHours), GetShift(typPlan.ShiftID, typConnection))
             Next
 
             _bScheduleOfRealProduction = typBatchCard.QtyCompleted > 0
@@ -708,11 +699,8 @@ Public Class clsBatchPlanning
     ''' </summary>
     Private Function PlanBatchCard(ByVal lBatchCardID As Long, ByVal bReplaceExisting As Boolean, ByVal bForce As Boolean, ByRef decQuantityToSkip As Decimal, ByRef decBalance As Decimal, ByVal typConnection As clsConnectionVars) As Boolean
         Try
-            Dim typBatchCard As cls_FML_BatchCard = clsPlanningCommon.GetBatchCardFromBuffer(lBatchCardID, _Buffer_BatchCards, typConnection, True)
-            If typBatchCard.ID = 0 Then
-                _alErrorMessages.Add(String.Format("ERROR: Batch Card ID {0} not found", lBatchCardID) & vbCrLf)
-                Return False
-            End If
+            Dim typBatchCard As cls_FML_BatchCard = GetBatchCard(lBatchCardID, typConnection)
+            If typBatchCard Is Nothing Then Return False
 
             Dim bInProduction As Boolean = False
             If Not clsPlanningCommon.CanBatchCardBeScheduled(typBatchCard, typConnection, bInProduction) Then
@@ -862,12 +850,7 @@ Public Class clsBatchPlanning
             Dim bFixedCapacity As Boolean = typFMWorkCentre.MinQuantity > 0 AndAlso typFMWorkCentre.MinQuantity = typFMWorkCentre.MaxQuantity
             Dim decSizeCheckQty As Decimal = If(_decPrepareForQuantity > 0 AndAlso _eScheduleContents = eBatchSchedulingContents.MasterBatchLevel, _decPrepareForQuantity, decCapacityQty)
             If bFixedCapacity AndAlso GetMultipleOfDifference(decSizeCheckQty, CDec(typFMWorkCentre.MinQuantity), typConnection) > 0.1D Then
-                If Not _WorkCentreFixedCapacityWarnings.Contains(typWorkCentre.ID) Then
-                    _WorkCentreFixedCapacityWarnings.Add(typWorkCentre.ID)
-                    If _bGenerateWARNMessages Then
-                        _alErrorMessages.Add(String.Format("WARN: Work Centre {0} runs batches of {1:n3}; {2:n3} is not a whole number of them", typWorkCentre.Code, typFMWorkCentre.MinQuantity, decSizeCheckQty) & vbCrLf)
-                    End If
-                End If
+                AddWarningOnce(_WorkCentreFixedCapacityWarnings, typWorkCentre.ID, String.Format("WARN: Work Centre {0} runs batches of {1:n3}; {2:n3} is not a whole number of them", typWorkCentre.Code, typFMWorkCentre.MinQuantity, decSizeCheckQty))
             End If
 
             Dim iBlocks As Integer = 1
@@ -923,11 +906,8 @@ Public Class clsBatchPlanning
 
                     Dim lUnavailableID As Long = 0
                     If Not clsUnavailableDates.ThisDayUnavailable(dtShiftStart.Date, typBatchCard.WarehouseID, typWorkCentre.ID, typShift, _Buffer_UnavailableDates, typConnection, lUnavailableID) Then
-                        If lUnavailableID > 0 AndAlso Not _UnavailableDateWarnings.Contains(lUnavailableID) Then
-                            _UnavailableDateWarnings.Add(lUnavailableID)
-                            If _bGenerateWARNMessages Then
-                                _alErrorMessages.Add(String.Format("WARN: Work Centre {0} shift {1} is unavailable on {2:d}", typWorkCentre.Code, typShift.Code, dtShiftStart.Date) & vbCrLf)
-                            End If
+                        If lUnavailableID > 0 Then
+                            AddWarningOnce(_UnavailableDateWarnings, lUnavailableID, String.Format("WARN: Work Centre {0} shift {1} is unavailable on {2:d}", typWorkCentre.Code, typShift.Code, dtShiftStart.Date))
                         End If
                         Continue For
                     End If
@@ -952,12 +932,7 @@ Public Class clsBatchPlanning
                     Else
                         If decHours > decShiftHours AndAlso bFixedCapacity Then
                             Dim typWCShift As New clsPlanningCommon.clsWCShift(typWorkCentre.ID, typShift.ID, typConnection)
-                            If Not _WorkCentreFixedCapacityCannotFitShift.Contains(typWCShift) Then
-                                _WorkCentreFixedCapacityCannotFitShift.Add(typWCShift)
-                                If _bGenerateWARNMessages Then
-                                    _alErrorMessages.Add(String.Format("WARN: A batch of Work Centre {0} takes {1:n2} hours and cannot fit shift {2}", typWorkCentre.Code, decHours, typShift.Code) & vbCrLf)
-                                End If
-                            End If
+                            AddWarningOnce(_WorkCentreFixedCapacityCannotFitShift, typWCShift, String.Format("WARN: A batch of Work Centre {0} takes {1:n2} hours and cannot fit shift {2}", typWorkCentre.Code, decHours, typShift.Code))
                         End If
                         ' A block longer than any shift goes into the first empty shift.
                         Dim bFits As Boolean = decHours <= decFreeHours OrElse (decHours > decShiftHours AndAlso decFreeHours >= decShiftHours - 0.01D)
@@ -1019,10 +994,7 @@ Public Class clsBatchPlanning
                 _gldrwAddedRows.Add(AddBufferRow(typPlan, typBatchCard))
             End If
 
-            _gldtPlannedStartDates.Add(dtStart)
-            _gldtPlannedShiftStart.Add(dtShiftStart)
-            _gldecPlannedDuration.Add(decHours)
-            _gltypPlannedShifts.Add(typShift)
+            AddPlanned(dtStart, dtShiftStart, decHours, typShift)
             AddShiftToTidy(dtShiftStart, lWorkCentreID, typShift.ID, typBatchCard.WarehouseID)
             _dtCursor = dtEnd
             Return True
@@ -1127,9 +1099,35 @@ Public Class clsBatchPlanning
         _gltypShiftsToTidy.Add(typNew)
     End Sub
 
+    Private Sub AddPlanned(ByVal dtStart As Date, ByVal dtShiftStart As Date, ByVal decHours As Decimal, ByVal typShift As cls_Shift)
+        _gldtPlannedStartDates.Add(dtStart)
+        _gldtPlannedShiftStart.Add(dtShiftStart)
+        _gldecPlannedDuration.Add(decHours)
+        _gltypPlannedShifts.Add(typShift)
+    End Sub
+
+    ''' <summary>
+    ''' Adds the WARN message (when those are wanted) for an item not yet in the warning list, and lists it.
+    ''' </summary>
+    Private Sub AddWarningOnce(Of T)(ByVal glWarned As List(Of T), ByVal Item As T, ByVal sMessage As String)
+        If glWarned.Contains(Item) Then Exit Sub
+        glWarned.Add(Item)
+        If _bGenerateWARNMessages Then _alErrorMessages.Add(sMessage & vbCrLf)
+    End Sub
+
 #End Region
 
 #Region "Records and buffers"
+
+    ''' <summary>
+    ''' The batch card from the buffer; Nothing, with an error, when it is not found.
+    ''' </summary>
+    Private Function GetBatchCard(ByVal lBatchCardID As Long, ByVal typConnection As clsConnectionVars) As cls_FML_BatchCard
+        Dim typBatchCard As cls_FML_BatchCard = clsPlanningCommon.GetBatchCardFromBuffer(lBatchCardID, _Buffer_BatchCards, typConnection, True)
+        If typBatchCard.ID <> 0 Then Return typBatchCard
+        _alErrorMessages.Add(String.Format("ERROR: Batch Card ID {0} not found", lBatchCardID) & vbCrLf)
+        Return Nothing
+    End Function
 
     ''' <summary>
     ''' The formula's link to ToWorkCentreID when that is set (a bare link when the formula has
@@ -1212,12 +1210,7 @@ Public Class clsBatchPlanning
                 If Not gllShiftIDs.Contains(typWCShift.ShiftID) Then gllShiftIDs.Add(typWCShift.ShiftID)
             Next
             If gllShiftIDs.Count = 0 Then
-                If Not _PreferredShiftWarnings.Contains(typWorkCentre.ID) Then
-                    _PreferredShiftWarnings.Add(typWorkCentre.ID)
-                    If _bGenerateWARNMessages Then
-                        _alErrorMessages.Add(String.Format("WARN: Work Centre {0} has no preferred shift; any shift is used", typWorkCentre.Code) & vbCrLf)
-                    End If
-                End If
+                AddWarningOnce(_PreferredShiftWarnings, typWorkCentre.ID, String.Format("WARN: Work Centre {0} has no preferred shift; any shift is used", typWorkCentre.Code))
                 For Each typShift As cls_Shift In _Buffer_Shifts.Values
                     If typShift.Active = YesNoType.Yes Then gllShiftIDs.Add(typShift.ID)
                 Next
@@ -1266,12 +1259,7 @@ Public Class clsBatchPlanning
             End If
             Dim typRate As cls_FML_ProcedureFinProduct = sdProducts(typBatchCard.ProductID)
             If typRate Is Nothing OrElse typRate.UnitsPerHour <= 0 Then
-                If Not _ProcedureWarnings.Contains(typBatchCard.ProcedureID) Then
-                    _ProcedureWarnings.Add(typBatchCard.ProcedureID)
-                    If _bGenerateWARNMessages Then
-                        _alErrorMessages.Add(String.Format("WARN: Procedure of Batch Card {0} has no units per hour; planned with no duration", typBatchCard.BatchNumber) & vbCrLf)
-                    End If
-                End If
+                AddWarningOnce(_ProcedureWarnings, typBatchCard.ProcedureID, String.Format("WARN: Procedure of Batch Card {0} has no units per hour; planned with no duration", typBatchCard.BatchNumber))
                 Return 0
             End If
             Return decQuantity / CDec(typRate.UnitsPerHour)

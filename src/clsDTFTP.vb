@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Net
-Imports System.Reflection
 
 #Region "clsDTFTP"
 
@@ -20,12 +19,11 @@ Public Class clsDTFTP
     ''' is sent (the file is moved); with it the local file is kept.
     ''' </summary>
     Public Shared Function Upload(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action, ByVal bSaveFile As Boolean) As Boolean
-        Dim bResult As Boolean = False
         _sLog = ""
-        Try
+        Return RunStep(typConnection, "Upload", True, Function()
             With typAction
                 Dim sPattern As String = FilePattern(.SourceFile)
-                If Not Directory.Exists(.SourceDirectory) Then Exit Try
+                If Not Directory.Exists(.SourceDirectory) Then Return False
                 For Each sLocalFile As String In Directory.GetFiles(.SourceDirectory)
                     Dim sName As String = Path.GetFileName(sLocalFile)
                     If Not (sName Like sPattern) Then Continue For
@@ -39,12 +37,8 @@ Public Class clsDTFTP
                     If Not bSaveFile Then File.Delete(sLocalFile)
                 Next
             End With
-            bResult = True
-        Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
-            _sLog &= ex.Message
-        End Try
-        Return bResult
+            Return True
+        End Function)
     End Function
 
     ''' <summary>
@@ -52,9 +46,8 @@ Public Class clsDTFTP
     ''' bRemoveFile each file is deleted on the server once it is fetched.
     ''' </summary>
     Public Shared Function Download(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action, ByVal bRemoveFile As Boolean) As Boolean
-        Dim bResult As Boolean = False
         _sLog = ""
-        Try
+        Return RunStep(typConnection, "Download", True, Function()
             With typAction
                 If Not Directory.Exists(.TargetDirectory) Then Directory.CreateDirectory(.TargetDirectory)
                 For Each sName As String In RemoteFiles(typAction, .SourceDirectory, .SourceFile)
@@ -67,34 +60,25 @@ Public Class clsDTFTP
                     If bRemoveFile Then Run(typAction, .SourceDirectory, sName, WebRequestMethods.Ftp.DeleteFile)
                 Next
             End With
-            bResult = True
-        Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
-            _sLog &= ex.Message
-        End Try
-        Return bResult
+            Return True
+        End Function)
     End Function
 
     ''' <summary>Deletes the source files on the server.</summary>
     Public Shared Function File_Delete(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action) As Boolean
-        Dim bResult As Boolean = False
-        Try
+        Return RunStep(typConnection, "File_Delete", False, Function()
             With typAction
                 For Each sName As String In RemoteFiles(typAction, .SourceDirectory, .SourceFile)
                     Run(typAction, .SourceDirectory, sName, WebRequestMethods.Ftp.DeleteFile)
                 Next
             End With
-            bResult = True
-        Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
-        End Try
-        Return bResult
+            Return True
+        End Function)
     End Function
 
     ''' <summary>Moves the source files on the server into the target folder (a single file may take TargetFile as its new name).</summary>
     Public Shared Function File_Move(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action) As Boolean
-        Dim bResult As Boolean = False
-        Try
+        Return RunStep(typConnection, "File_Move", False, Function()
             With typAction
                 For Each sName As String In RemoteFiles(typAction, .SourceDirectory, .SourceFile)
                     Dim sTargetName As String = If(.SourceFile.IndexOf("*") < 0 AndAlso .TargetFile.Trim <> "" AndAlso .TargetFile.IndexOf("*") < 0, .TargetFile.Trim, sName)
@@ -103,17 +87,13 @@ Public Class clsDTFTP
                     req.GetResponse().Close()
                 Next
             End With
-            bResult = True
-        Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
-        End Try
-        Return bResult
+            Return True
+        End Function)
     End Function
 
     ''' <summary>Creates the target folder on the server, with any missing parent folders.</summary>
     Public Shared Function Folder_Create(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action) As Boolean
-        Dim bResult As Boolean = False
-        Try
+        Return RunStep(typConnection, "Folder_Create", False, Function()
             Dim sSoFar As String = ""
             For Each sPart As String In Split(typAction.TargetDirectory.Replace("\", "/"), "/")
                 If sPart.Trim = "" Then Continue For
@@ -124,48 +104,51 @@ Public Class clsDTFTP
                     ' A folder that already exists is answered with an error; the next level goes on.
                 End Try
             Next
-            bResult = sSoFar <> ""
-        Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
-        End Try
-        Return bResult
+            Return sSoFar <> ""
+        End Function)
     End Function
 
     ''' <summary>Deletes the target folder on the server, with the files in it.</summary>
     Public Shared Function Folder_Delete(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action) As Boolean
-        Dim bResult As Boolean = False
-        Try
+        Return RunStep(typConnection, "Folder_Delete", False, Function()
             With typAction
                 For Each sName As String In RemoteFiles(typAction, .TargetDirectory, "")
                     Run(typAction, .TargetDirectory, sName, WebRequestMethods.Ftp.DeleteFile)
                 Next
                 Run(typAction, .TargetDirectory, "", WebRequestMethods.Ftp.RemoveDirectory)
             End With
-            bResult = True
-        Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
-        End Try
-        Return bResult
+            Return True
+        End Function)
     End Function
 
     ''' <summary>Moves (renames) the source folder on the server to the target folder.</summary>
     Public Shared Function Folder_Move(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action) As Boolean
-        Dim bResult As Boolean = False
-        Try
+        Return RunStep(typConnection, "Folder_Move", False, Function()
             With typAction
                 Dim req As FtpWebRequest = NewRequest(typAction, .SourceDirectory, "", WebRequestMethods.Ftp.Rename)
                 req.RenameTo = RemotePath(.TargetDirectory, "")
                 req.GetResponse().Close()
             End With
-            bResult = True
+            Return True
+        End Function)
+    End Function
+
+    ''' <summary>
+    ''' Runs one step: its own result, or False (reported under sMethodName, and with bLogError
+    ''' added to _sLog) when it fails.
+    ''' </summary>
+    Friend Shared Function RunStep(ByVal typConnection As clsConnectionVars, ByVal sMethodName As String, ByVal bLogError As Boolean, ByVal fnStep As Func(Of Boolean)) As Boolean
+        Try
+            Return fnStep()
         Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(sMethodName, ex, MsgBoxStyle.Critical)
+            If bLogError Then _sLog &= ex.Message
         End Try
-        Return bResult
+        Return False
     End Function
 
     ''' <summary>A blank file name or "*.*" matches every file; any other name is a Like pattern.</summary>
-    Private Shared Function FilePattern(ByVal sFile As String) As String
+    Friend Shared Function FilePattern(ByVal sFile As String) As String
         sFile = sFile.Trim
         If sFile = "" OrElse sFile = "*.*" Then Return "*"
         Return sFile

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Reflection
 Imports ICSharpCode.SharpZipLib.Zip
 
 #Region "clsDTZIP"
@@ -13,38 +12,30 @@ Imports ICSharpCode.SharpZipLib.Zip
 Public Class clsDTZIP
 
     Public Shared Function Zip(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action) As Boolean
-        Dim bResult As Boolean = False
-        Try
+        Return clsDTFTP.RunStep(typConnection, "Zip", False, Function()
             With typAction
-                If Not Directory.Exists(.SourceDirectory) OrElse .TargetFile.Trim = "" Then Exit Try
+                If Not Directory.Exists(.SourceDirectory) OrElse .TargetFile.Trim = "" Then Return False
                 If Not Directory.Exists(.TargetDirectory) Then Directory.CreateDirectory(.TargetDirectory)
                 Dim fz As New FastZip()
                 fz.CreateZip(Path.Combine(.TargetDirectory, .TargetFile.Trim), .SourceDirectory, False, FileFilter(.SourceFile))
             End With
-            bResult = True
-        Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
-        End Try
-        Return bResult
+            Return True
+        End Function)
     End Function
 
     Public Shared Function Unzip(ByVal typConnection As clsConnectionVars, ByVal typAction As cls_DT_Action) As Boolean
-        Dim bResult As Boolean = False
-        Try
+        Return clsDTFTP.RunStep(typConnection, "Unzip", False, Function()
             With typAction
-                If Not Directory.Exists(.SourceDirectory) Then Exit Try
+                If Not Directory.Exists(.SourceDirectory) Then Return False
                 If Not Directory.Exists(.TargetDirectory) Then Directory.CreateDirectory(.TargetDirectory)
-                Dim sPattern As String = If(.SourceFile.Trim = "" OrElse .SourceFile.Trim = "*.*", "*", .SourceFile.Trim)
+                Dim sPattern As String = clsDTFTP.FilePattern(.SourceFile)
                 Dim fz As New FastZip()
                 For Each sZipFile As String In Directory.GetFiles(.SourceDirectory)
                     If Path.GetFileName(sZipFile) Like sPattern Then fz.ExtractZip(sZipFile, .TargetDirectory, Nothing)
                 Next
             End With
-            bResult = True
-        Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
-        End Try
-        Return bResult
+            Return True
+        End Function)
     End Function
 
     ''' <summary>A file name with * and ? wildcards as the regular expression FastZip filters the file paths by; blank takes every file.</summary>

@@ -5,19 +5,13 @@ Imports DBConnector
 ''' </summary>
 Public Class DBConnectorTests
 
-    Private Shared Function OpenConnector() As SQLServer
-        Dim dbc As New SQLServer
-        Assert.True(dbc.OpenConnection("localhost", "", TestDatabase.CreateDatabase(), "", ""), "open failed")
-        Return dbc
-    End Function
-
-    Private Shared Function CountParams(dbc As SQLServer, sParam As String) As Integer
+    Private Shared Function CountParams(dbc As iDatabaseInterface, sParam As String) As Integer
         Return dbc.GetDataTable("SELECT ID FROM [Param] WHERE [Param] = " & dbc.Str2SQL(sParam)).Rows.Count
     End Function
 
     <Fact>
     Public Sub QuotedTextAndDateComeBackAsWritten()
-        Dim dbc = OpenConnector()
+        Dim dbc = TestDatabase.Connect().dbcConnector
         Dim dteWhen As New Date(2024, 2, 29, 13, 45, 10)
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [DateField1]) VALUES ('T', " &
                                 dbc.Str2SQL("O'Brien; DROP TABLE [Param] --") & ", " & dbc.Str2SQL(DBNull.Value) & ", " & dbc.Date2SQL(dteWhen) & ")"))
@@ -32,7 +26,7 @@ Public Class DBConnectorTests
 
     <Fact>
     Public Sub DatasetIsEmptyTellsEmptyFromRowsFromFailed()
-        Dim dbc = OpenConnector()
+        Dim dbc = TestDatabase.Connect().dbcConnector
         Assert.Equal(TrueFalseErrorType.True, dbc.DatasetIsEmpty(dbc.GetDataSet("SELECT ID FROM [Param] WHERE [Param] = 'none'")))
         dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code]) VALUES ('P', 'A')")
         Assert.Equal(TrueFalseErrorType.False, dbc.DatasetIsEmpty(dbc.GetDataSet("SELECT ID FROM [Param] WHERE [Param] = 'P'")))
@@ -47,7 +41,7 @@ Public Class DBConnectorTests
 
     <Fact>
     Public Sub FailureIsKeptNotThrownUntilCleared()
-        Dim dbc = OpenConnector()
+        Dim dbc = TestDatabase.Connect().dbcConnector
         Assert.False(dbc.ExecTransaction("UPDATE [NoSuchTable] SET X = 1"))
         Dim exKept As Exception = dbc.GetErrorException()
         Assert.NotNull(exKept)
@@ -60,29 +54,18 @@ Public Class DBConnectorTests
     End Sub
 
     <Fact>
-    Public Sub RolledBackTransactionUndoesAllItsStatements()
-        Dim dbc = OpenConnector()
-        Assert.True(dbc.BeginTransaction())
-        Assert.True(dbc.ExecTransaction("INSERT INTO [Param] ([Param], [Code]) VALUES ('R', 'one')"))
-        Assert.True(dbc.ExecTransaction("INSERT INTO [Param] ([Param], [Code]) VALUES ('R', 'two')"))
-        Assert.Equal(2, CountParams(dbc, "R"))
-        Assert.True(dbc.RollbackTransaction())
-        Assert.False(dbc.IsInTransaction())
-        Assert.Equal(0, CountParams(dbc, "R"))
-        dbc.CloseDatabase()
-    End Sub
-
-    <Fact>
     Public Sub NestedTransactionCommitsOnlyAtTheOutermostLevel()
-        Dim dbc = OpenConnector()
-        dbc.BeginTransaction()
-        dbc.ExecTransaction("INSERT INTO [Param] ([Param]) VALUES ('N')")
+        Dim dbc = TestDatabase.Connect().dbcConnector
+        Assert.True(dbc.BeginTransaction())
+        Assert.True(dbc.ExecTransaction("INSERT INTO [Param] ([Param]) VALUES ('N')"))
         dbc.BeginTransaction()
         dbc.ExecTransaction("INSERT INTO [Param] ([Param]) VALUES ('N')")
         Assert.True(dbc.CommitTransaction())
         Assert.True(dbc.IsInTransaction())
-        ' A rollback at the outer level also undoes what the inner level committed.
+        Assert.Equal(2, CountParams(dbc, "N"))
+        ' A rollback at the outer level undoes every statement, also what the inner level committed.
         Assert.True(dbc.RollbackTransaction())
+        Assert.False(dbc.IsInTransaction())
         Assert.Equal(0, CountParams(dbc, "N"))
         ' With nothing open, commit fails and says why; rollback fails and keeps that error.
         Assert.False(dbc.CommitTransaction())
@@ -95,7 +78,7 @@ Public Class DBConnectorTests
 
     <Fact>
     Public Sub IdentityIsTheLastInsertedID()
-        Dim dbc = OpenConnector()
+        Dim dbc = TestDatabase.Connect().dbcConnector
         dbc.ExecSQL("INSERT INTO [Param] ([Param]) VALUES ('I')")
         dbc.ExecSQL("INSERT INTO [Param] ([Param]) VALUES ('I')")
         Dim lLast As Long = CLng(dbc.GetDataTable("SELECT MAX(ID) FROM [Param]").Rows(0)(0))
@@ -106,7 +89,7 @@ Public Class DBConnectorTests
 
     <Fact>
     Public Sub HashtableValuesArePassedAsParameters()
-        Dim dbc = OpenConnector()
+        Dim dbc = TestDatabase.Connect().dbcConnector
         Dim hsh As New Hashtable
         hsh("?") = "it's ? here"
         Assert.True(dbc.ExecTransaction("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('H', '?', ?)", hsh))
@@ -118,7 +101,7 @@ Public Class DBConnectorTests
 
     <Fact>
     Public Sub DroppingATableNeedsBypassSafetyChecks()
-        Dim dbc = OpenConnector()
+        Dim dbc = TestDatabase.Connect().dbcConnector
         Assert.False(dbc.ExecSQL("DROP TABLE [Param_ML]"))
         Assert.IsType(Of InvalidOperationException)(dbc.GetErrorException())
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code]) VALUES ('S', 'DROP TABLE x')"))

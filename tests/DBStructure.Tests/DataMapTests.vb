@@ -27,7 +27,7 @@ Public Class DataMapTests
     Private Shared Function AddParam(typConnection As clsConnectionVars, sParam As String, sCode As String, sColumns As String, sValues As String) As Long
         Dim dbc = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code]" & sColumns & ") VALUES (" & dbc.Str2SQL(sParam) & ", " & dbc.Str2SQL(sCode) & sValues & ")"))
-        Return CLng(dbc.GetDataSet("SELECT MAX([ID]) AS ID FROM [Param]").Tables(0).Rows(0)("ID"))
+        Return dbc.Identity
     End Function
 
     <Fact>

@@ -1,4 +1,3 @@
-Imports CentralHandlerLibrary
 Imports ICS_Security
 
 ''' <summary>
@@ -7,16 +6,8 @@ Imports ICS_Security
 ''' </summary>
 Public Class ICS_SecurityTests
 
-    Private Shared Function SignIn(ByRef dbc As DBConnector.SQLServer) As Handler
-        Dim chlHandler As New Handler("DBStructure.Tests", True, 15000, False, "Log.dat", "1.0")
-        dbc = New DBConnector.SQLServer
-        Assert.True(dbc.OpenConnection("localhost", "", TestDatabase.CreateDatabase(), "", ""))
-        chlHandler.DatabaseObject = dbc
-        Return chlHandler
-    End Function
-
     ''' <summary>ANNA (ID 1) is in group 7, which holds function group 3: mnuPOSManagerOverride. mnuQATouchScreenSupervisor exists but nobody holds it.</summary>
-    Private Shared Sub AddUsers(ByVal dbc As DBConnector.SQLServer)
+    Private Shared Sub AddUsers(ByVal dbc As DBConnector.iDatabaseInterface)
         Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email], [AuthorisationLevelID], [DefaultWarehouseID], [DefaultDepotID], [SuperUser]) VALUES " &
                                 "('ANNA', 'Anna Berg', 'anna@example.test', 12, 4, 5, 0), ('ROOT', 'Admin', NULL, NULL, NULL, NULL, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Function] ([Code], [Description]) VALUES ('mnuPOSManagerOverride', 'POS manager override'), ('mnuQATouchScreenSupervisor', 'QA supervisor')"))
@@ -27,8 +18,8 @@ Public Class ICS_SecurityTests
 
     <Fact>
     Public Sub SignedInUserAndTheirRightsAreRead()
-        Dim dbc As DBConnector.SQLServer = Nothing
-        Dim chlHandler = SignIn(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         AddUsers(dbc)
 
         Dim typSecurity As New clsSecurity(chlHandler, 1)
@@ -50,8 +41,8 @@ Public Class ICS_SecurityTests
 
     <Fact>
     Public Sub SuperUserMayRunEveryFunction()
-        Dim dbc As DBConnector.SQLServer = Nothing
-        Dim chlHandler = SignIn(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         AddUsers(dbc)
 
         Dim typSecurity As New clsSecurity(chlHandler, 2)
@@ -65,8 +56,8 @@ Public Class ICS_SecurityTests
 
     <Fact>
     Public Sub GetDetailsFindsExactlyOneUser()
-        Dim dbc As DBConnector.SQLServer = Nothing
-        Dim chlHandler = SignIn(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         AddUsers(dbc)
         Dim typLookup As New ICS_Security.clsUser
 
@@ -91,8 +82,8 @@ Public Class ICS_SecurityTests
 
     <Fact>
     Public Sub FailedRightsLoadIsReportedAndGrantsNothing()
-        Dim dbc As DBConnector.SQLServer = Nothing
-        Dim chlHandler = SignIn(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         AddUsers(dbc)
         dbc.BypassSafetyChecks = True
         Assert.True(dbc.ExecSQL("DROP TABLE [User_UserGroup]"))

@@ -7,17 +7,9 @@ Imports DBConnector
 ''' </summary>
 Public Class LookupDetailsTests
 
-    Private Shared Function Connect(ByRef dbc As SQLServer) As Handler
-        Dim chlHandler As New Handler("DBStructure.Tests", True, 15000, False, "Log.dat", "1.0")
-        dbc = New SQLServer
-        Assert.True(dbc.OpenConnection("localhost", "", TestDatabase.CreateDatabase(), "", ""))
-        chlHandler.DatabaseObject = dbc
-        Return chlHandler
-    End Function
-
-    Private Shared Function AddArea(dbc As SQLServer, sCode As String, sDescription As String) As Long
+    Private Shared Function AddArea(dbc As iDatabaseInterface, sCode As String, sDescription As String) As Long
         Assert.True(dbc.ExecSQL("INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES (" & dbc.Str2SQL(sCode) & ", " & dbc.Str2SQL(sDescription) & ")"))
-        Return CLng(dbc.GetDataTable("SELECT MAX([ID]) AS ID FROM [PickupDeliveryArea]").Rows(0)("ID"))
+        Return dbc.Identity
     End Function
 
     Private Shared Function LookupBox(chlHandler As Handler) As AdvancedTextBox.AdvancedTextBox
@@ -26,8 +18,8 @@ Public Class LookupDetailsTests
 
     <Fact>
     Public Sub TypedCodeFindsTheAreaThroughItsDetailsObject()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         AddArea(dbc, "SOUTH", "Southern suburbs")
         Dim lNorth = AddArea(dbc, "NORTH", "Northern suburbs")
         Using box = LookupBox(chlHandler)
@@ -43,8 +35,8 @@ Public Class LookupDetailsTests
 
     <Fact>
     Public Sub PopulateDetailsShowsTheTranslationOfTheCurrentLanguage()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Dim lID = AddArea(dbc, "EAST", "Eastern suburbs")
         Assert.True(dbc.ExecSQL("INSERT INTO [PickupDeliveryArea_ML] ([PickupDeliveryAreaID], [LanguageID], [Code], [Description]) VALUES (" & lID & ", 2, 'OST', 'Ostliche Vororte')"))
         chlHandler.Language.CurrentLanguageID = 2
@@ -60,8 +52,8 @@ Public Class LookupDetailsTests
 
     <Fact>
     Public Sub CodeOfTwoAreasOrOfNoneLeavesTheBoxWithoutARecord()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         AddArea(dbc, "WEST", "Western suburbs")
         AddArea(dbc, "WEST", "Western farms")
         Using box = LookupBox(chlHandler)
@@ -78,8 +70,8 @@ Public Class LookupDetailsTests
 
     <Fact>
     Public Sub PopulateDetailsOfAMissingIDClearsTheBox()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Dim lID = AddArea(dbc, "CITY", "City centre")
         Using box = LookupBox(chlHandler)
             box.PopulateDetails(lID)

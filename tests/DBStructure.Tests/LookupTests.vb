@@ -1,32 +1,14 @@
-Imports CentralHandlerLibrary
-Imports DBConnector
-
 ''' <summary>
 ''' Lookup grids: ICSGrid.DBGrid built from its definition (GridInfo columns, SQL_Statements query)
 ''' and filled with its variables, on a fresh stand-in database.
 ''' </summary>
 Public Class LookupTests
 
-    Private Shared Function Connect(ByRef dbc As SQLServer) As Handler
-        Dim chlHandler As New Handler("DBStructure.Tests", True, 15000, False, "Log.dat", "1.0")
-        dbc = New SQLServer
-        Assert.True(dbc.OpenConnection("localhost", "", TestDatabase.CreateDatabase(), "", ""))
-        chlHandler.DatabaseObject = dbc
-        Return chlHandler
-    End Function
-
-    Private Shared Function AddArea(dbc As SQLServer, sCode As String, sDescription As String) As Long
-        Assert.True(dbc.ExecSQL("INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES (" & dbc.Str2SQL(sCode) & ", " & dbc.Str2SQL(sDescription) & ")"))
-        Return CLng(dbc.GetDataTable("SELECT MAX([ID]) AS ID FROM [PickupDeliveryArea]").Rows(0)("ID"))
-    End Function
-
     <Fact>
     Public Sub DBGridTakesItsColumnsAndQueryFromItsDefinition()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler = Connect(dbc)
-        AddArea(dbc, "B", "Bravo")
-        AddArea(dbc, "A", "Alpha")
-        AddArea(dbc, "C", "Charlie")
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
+        Assert.True(dbc.ExecSQL("INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES ('B', 'Bravo'), ('A', 'Alpha'), ('C', 'Charlie')"))
         Assert.True(dbc.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By]) VALUES ('grdAreas', 'SELECT [ID], [Code], [Description] FROM [PickupDeliveryArea] WHERE [Code] <> ''%Skip%''', '[Code]')"))
         Assert.True(dbc.ExecSQL("INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [IsWideColumn]) VALUES ('grdAreas', 'Description', 'Area', 2, 200, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth]) VALUES ('grdAreas', 'ID', '', 0, 0)"))
@@ -47,8 +29,8 @@ Public Class LookupTests
 
     <Fact>
     Public Sub DBGridWithoutAQueryReportsIt()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Using grd As New ICSGrid.DBGrid
             Assert.True(grd.InitialiseGrid("grdMissing", dbc, chlHandler))
             Assert.False(grd.RefreshData())

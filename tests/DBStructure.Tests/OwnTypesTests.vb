@@ -1,4 +1,3 @@
-Imports CentralHandlerLibrary
 Imports DBConnector
 
 ''' <summary>
@@ -6,18 +5,6 @@ Imports DBConnector
 ''' steps, and the purchase credit's printed flags on a fresh stand-in database.
 ''' </summary>
 Public Class OwnTypesTests
-
-    Private Shared Function NewConnection() As clsConnectionVars
-        Dim chlHandler As New Handler("DBStructure.Tests", True, 15000, False, "Log.dat", "1.0")
-        Dim dbcConnector As New SQLServer
-        Assert.True(dbcConnector.OpenConnection("localhost", "", TestDatabase.CreateDatabase(), "", ""))
-        chlHandler.DatabaseObject = dbcConnector
-        Dim typConnection As New clsConnectionVars
-        typConnection.dbcConnector = dbcConnector
-        typConnection.chlHandler = chlHandler
-        typConnection.mlpProcessor = New Multilingual.Processor
-        Return typConnection
-    End Function
 
     Private Shared Function NewFolder() As String
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N"))
@@ -27,7 +14,7 @@ Public Class OwnTypesTests
 
     <Fact>
     Public Sub ZipStepPacksTheMatchingFilesAndUnzipStepUnpacksThem()
-        Dim typConnection = NewConnection()
+        Dim typConnection = TestDatabase.Connect()
         Dim sSource As String = NewFolder(), sArchive As String = NewFolder(), sTarget As String = NewFolder()
         File.WriteAllText(Path.Combine(sSource, "a.csv"), "1,2")
         File.WriteAllText(Path.Combine(sSource, "b.csv"), "3,4")
@@ -45,7 +32,7 @@ Public Class OwnTypesTests
 
     <Fact>
     Public Sub ZipStepWithoutAnArchiveNameDoesNothing()
-        Dim typConnection = NewConnection()
+        Dim typConnection = TestDatabase.Connect()
         Dim sSource As String = NewFolder(), sArchive As String = NewFolder()
         File.WriteAllText(Path.Combine(sSource, "a.csv"), "1,2")
         Assert.False(clsDTZIP.Zip(typConnection, New cls_DT_Action With {.SourceDirectory = sSource, .TargetDirectory = sArchive, .TargetFile = " "}))
@@ -54,14 +41,14 @@ Public Class OwnTypesTests
 
     <Fact>
     Public Sub QuotedPrintableDecodesEscapesAndSoftLineBreaks()
-        Dim typConnection = NewConnection()
+        Dim typConnection = TestDatabase.Connect()
         Assert.Equal("café = 1+1 stays", clsDTEmail_QuotedPrintable.Decode(typConnection, ("caf=C3=A9 =3D 1+1 st=" & vbCrLf & "ays").ToCharArray))
         Assert.Equal("a=zz", clsDTEmail_QuotedPrintable.Decode(typConnection, "a=zz".ToCharArray))
     End Sub
 
     <Fact>
     Public Sub UUEncodedAttachmentIsWrittenUnderItsOwnName()
-        Dim typConnection = NewConnection()
+        Dim typConnection = TestDatabase.Connect()
         Dim sFolder As String = NewFolder()
         Dim sText As String = "begin 644 hi.txt" & vbLf & "#:&D*" & vbLf & "`" & vbLf & "end" & vbLf
         Dim sFile As String = clsDTEmail_UUEncode.Decode(typConnection, sText.ToCharArray, sFolder)
@@ -72,12 +59,13 @@ Public Class OwnTypesTests
 
     <Fact>
     Public Sub PrintingAPurchaseCreditDocumentSetsItsPrintedFlag()
-        Dim typConnection = NewConnection()
+        Dim typConnection = TestDatabase.Connect()
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [Charged], [ChargedID], [Reference]) VALUES ('PC100', 1, 42, 'Damaged')"))
+        Dim lCreditID As Long = typConnection.dbcConnector.Identity
 
-        Assert.True(clsPurchaseCredit.UpdatePrintedFlag(1, "PickingSlipPrinted", typConnection))
+        Assert.True(clsPurchaseCredit.UpdatePrintedFlag(lCreditID, "PickingSlipPrinted", typConnection))
 
-        Dim typCredit As cls_PurchaseCredit = clsPurchaseCredit.GetPurchaseCredit(1, typConnection)
+        Dim typCredit As cls_PurchaseCredit = clsPurchaseCredit.GetPurchaseCredit(lCreditID, typConnection)
         Assert.Equal("PC100", typCredit.CreditNo)
         Assert.Equal(ePurchaseCreditCharged.Customer, typCredit.Charged)
         Assert.Equal(42L, typCredit.ChargedID)
@@ -88,15 +76,16 @@ Public Class OwnTypesTests
 
     <Fact>
     Public Sub APrintedFlagOutsideTheThreeDocumentsIsRefused()
-        Dim typConnection = NewConnection()
+        Dim typConnection = TestDatabase.Connect()
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo]) VALUES ('PC101')"))
-        Assert.False(clsPurchaseCredit.UpdatePrintedFlag(1, "CreditNo", typConnection))
-        Assert.Equal("PC101", clsPurchaseCredit.GetPurchaseCredit(1, typConnection).CreditNo)
+        Dim lCreditID As Long = typConnection.dbcConnector.Identity
+        Assert.False(clsPurchaseCredit.UpdatePrintedFlag(lCreditID, "CreditNo", typConnection))
+        Assert.Equal("PC101", clsPurchaseCredit.GetPurchaseCredit(lCreditID, typConnection).CreditNo)
     End Sub
 
     <Fact>
     Public Sub AMissingPurchaseCreditReadsAsEmpty()
-        Dim typConnection = NewConnection()
+        Dim typConnection = TestDatabase.Connect()
         Assert.Equal(0L, clsPurchaseCredit.GetPurchaseCredit(7, typConnection).ID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

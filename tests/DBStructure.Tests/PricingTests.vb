@@ -8,22 +8,14 @@ Imports Pricing
 ''' </summary>
 Public Class PricingTests
 
-    Private Shared Function Connect(ByRef dbc As SQLServer) As Handler
-        Dim chlHandler As New Handler("DBStructure.Tests", True, 15000, False, "Log.dat", "1.0")
-        dbc = New SQLServer
-        Assert.True(dbc.OpenConnection("localhost", "", TestDatabase.CreateDatabase(), "", ""))
-        chlHandler.DatabaseObject = dbc
-        Return chlHandler
-    End Function
-
-    Private Shared Function AddParam(dbc As SQLServer, sParam As String, sCode As String, Optional sFields As String = "", Optional sValues As String = "") As Long
+    Private Shared Function AddParam(dbc As iDatabaseInterface, sParam As String, sCode As String, Optional sFields As String = "", Optional sValues As String = "") As Long
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]" & sFields & ") VALUES (" & dbc.Str2SQL(sParam) & ", " &
                                 dbc.Str2SQL(sCode) & ", " & dbc.Str2SQL(sCode) & sValues & ")"))
-        Return CLng(dbc.GetDataTable("SELECT MAX([ID]) AS ID FROM [Param]").Rows(0)("ID"))
+        Return dbc.Identity
     End Function
 
     ''' <summary>A pricing code keyed by debtor (line 1) and charge zone (line 2), with how-to-apply on line 3.</summary>
-    Private Shared Function AddCode(dbc As SQLServer, sCode As String) As Long
+    Private Shared Function AddCode(dbc As iDatabaseInterface, sCode As String) As Long
         Dim lDebtor As Long = AddParam(dbc, "PRICING_TABLE", "DEBTOR", ", [NumField1]", ", " & CInt(enumPricingTableType.Debtor))
         Dim lZone As Long = AddParam(dbc, "PRICING_TABLE", "ZONE", ", [NumField1]", ", " & CInt(enumPricingTableType.Charge_Zone))
         Dim lApply As Long = AddParam(dbc, "PRICING_TABLE", "APPLY", ", [NumField1]", ", " & CInt(enumPricingTableType.PRICING_HEADER))
@@ -65,8 +57,8 @@ Public Class PricingTests
 
     <Fact>
     Public Sub SavedPriceIsFoundForItsDebtorAndTheGeneralRateForOthers()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler As Handler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Dim lCode As Long = AddCode(dbc, "ADMIN")
         SavePrice(chlHandler, lCode, 0, 0, #1/1/2024#, 5D)
         SavePrice(chlHandler, lCode, 7, 0, #1/1/2024#, 9D)
@@ -86,8 +78,8 @@ Public Class PricingTests
 
     <Fact>
     Public Sub LatestDateInForceWinsAndEndedPricesAreSkipped()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler As Handler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Dim lCode As Long = AddCode(dbc, "ADMIN")
         SavePrice(chlHandler, lCode, 7, 0, #1/1/2024#, 9D)
         SavePrice(chlHandler, lCode, 7, 0, #6/1/2024#, 11D, dteEnd:=#6/30/2024#)
@@ -102,8 +94,8 @@ Public Class PricingTests
 
     <Fact>
     Public Sub SavingTheSameKeyAndDateReplacesItsValuesAndBreaks()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler As Handler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Dim lCode As Long = AddCode(dbc, "HANDLING")
         SavePrice(chlHandler, lCode, 7, 3, #1/1/2024#, 1D, decBreaks:={2D, 1.5D, 1D})
         SavePrice(chlHandler, lCode, 7, 3, #1/1/2024#, 2D, decBreaks:={3D, 2.5D})
@@ -121,8 +113,8 @@ Public Class PricingTests
 
     <Fact>
     Public Sub FeedBackGivesTheParameterAPriceHoldsInATable()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler As Handler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Dim lCode As Long = AddCode(dbc, "ADMIN")
         Dim lPerUnit As Long = AddParam(dbc, "VALUE_ADD_CALC_TYPE", "UNIT", ", [NumField1]", ", " & CInt(enumValueAddCalcType.enumPerUnit))
         SavePrice(chlHandler, lCode, 7, 0, #1/1/2024#, 9D, lApplyID:=lPerUnit)
@@ -139,8 +131,8 @@ Public Class PricingTests
 
     <Fact>
     Public Sub CubicConversionUsesTheDebtorsZoneRateElseTheGeneralOne()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler As Handler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Dim objConsignment As New Consignment(chlHandler)
         Assert.Equal(0D, objConsignment.GetCubicConversion(7, #2/1/2024#, 2D, 3, False))
 
@@ -155,8 +147,8 @@ Public Class PricingTests
 
     <Fact>
     Public Sub PromotionAddsChangesAndRemovesFreeLines()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler As Handler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Assert.True(dbc.ExecSQL("INSERT INTO [PromotionPrice] ([Code], [Description], [IsSalesOrder], [CustomerGroupID], [ProductID], [MinQty], [FreeProductID], [FreeQty], [FreeUnitPrice], [StartDate], [Active]) VALUES " &
                                 "('B10', 'Free widget', 1, 4, 100, 10, 200, 1, 0, " & dbc.Date2SQL(#1/1/2024#) & ", 1)"))
         Dim typHeader As New cls_GetPromoPriceHeader With {.IsSalesOrder = True, .CustomerID = 1, .CustomerGroupID = 4, .PriceDate = #2/1/2024#}
@@ -185,8 +177,8 @@ Public Class PricingTests
 
     <Fact>
     Public Sub PriceLevelIsReadByTheCallersClause()
-        Dim dbc As SQLServer = Nothing
-        Dim chlHandler As Handler = Connect(dbc)
+        Dim typConnection = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
         Assert.True(dbc.ExecSQL("INSERT INTO [PriceLevel] ([Code], [Description], [DiscountLevel]) VALUES ('TRADE', 'Trade', 10), ('LIST', 'List price', 0)"))
         Assert.Equal("LIST", clsPriceLevel.GetPriceLevel("WHERE DiscountLevel = 0", chlHandler, dbc).Code)
         Assert.Equal(0L, clsPriceLevel.GetPriceLevel("WHERE DiscountLevel = 5", chlHandler, dbc).ID)

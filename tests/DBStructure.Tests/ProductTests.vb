@@ -1,28 +1,15 @@
-Imports CentralHandlerLibrary
-
 ''' <summary>A route's lines read back through clsRouteLine into cls_RouteHeader and cls_RouteLines.</summary>
 Public Class ProductTests
 
-    Private Shared Function NewConnection() As clsConnectionVars
-        Dim chlHandler As New Handler("DBStructure.Tests", True, 15000, False, "Log.dat", "1.0")
-        Dim dbcConnector As New DBConnector.SQLServer
-        Assert.True(dbcConnector.OpenConnection("localhost", "", TestDatabase.CreateDatabase(), "", ""))
-        chlHandler.DatabaseObject = dbcConnector
-        Dim typConnection As New clsConnectionVars
-        typConnection.dbcConnector = dbcConnector
-        typConnection.chlHandler = chlHandler
-        typConnection.mlpProcessor = New Multilingual.Processor
-        Return typConnection
-    End Function
-
     <Fact>
     Public Sub PopulateAllRouteLinesKeysTheRoutesLinesBySequenceWithTheirStopNames()
-        Dim typConnection = NewConnection()
+        Dim typConnection = TestDatabase.Connect()
         With typConnection.dbcConnector
             .ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney depot')")
+            Dim lDepotID As Long = .Identity
             .ExecSQL("INSERT INTO [RouteLines] ([RouteHeaderID], [ReferenceID], [RefType], [Distance], [Sequence], [Description]) VALUES (7, 0, 3, 12.5, 2, 'Gate 4')")
-            .ExecSQL("INSERT INTO [RouteLines] ([RouteHeaderID], [ReferenceID], [RefType], [Distance], [Sequence], [Description]) VALUES (7, 1, 1, 0, 1, NULL)")
-            .ExecSQL("INSERT INTO [RouteLines] ([RouteHeaderID], [ReferenceID], [RefType], [Distance], [Sequence], [Description]) VALUES (8, 1, 1, 0, 1, NULL)")
+            .ExecSQL("INSERT INTO [RouteLines] ([RouteHeaderID], [ReferenceID], [RefType], [Distance], [Sequence], [Description]) VALUES (7, " & lDepotID & ", 1, 0, 1, NULL)")
+            .ExecSQL("INSERT INTO [RouteLines] ([RouteHeaderID], [ReferenceID], [RefType], [Distance], [Sequence], [Description]) VALUES (8, " & lDepotID & ", 1, 0, 1, NULL)")
         End With
         Dim typRoute As New cls_RouteHeader With {.ID = 7}
 

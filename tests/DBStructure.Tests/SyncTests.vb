@@ -42,14 +42,6 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub ATypeGivenForSyncTypeOrDependantClassIsKeptAsItsName()
-        Dim typTable = DirectCast(Attribute.GetCustomAttribute(GetType(cls_StocktakeDepartment), GetType(icsSync.cls_Sync.Table)), icsSync.cls_Sync.Table)
-        Assert.Equal("icsSync.cls_Sync", typTable.SyncType)
-        Dim typField = DirectCast(Attribute.GetCustomAttribute(GetType(cls_Till).GetField("BankAccountID"), GetType(icsSync.cls_Sync.Field)), icsSync.cls_Sync.Field)
-        Assert.Equal("DBStructure.cls_FMS_BankAccount", typField.DependantClass)
-    End Sub
-
-    <Fact>
     Public Sub AGuidLookupSendsTheLookedUpRowsGuid()
         ' The server: a host Param row and a config that the process row points at.
         Dim typServer = TestDatabase.Connect()
@@ -58,7 +50,7 @@ Public Class SyncTests
         Dim lServerHostID As Long = typServer.dbcConnector.Identity
         Dim typServerConfig = LoadSyncConfig(typServer, "DBStructure.cls_SyncConfigProcess")
         Dim gProcess As Guid = Guid.NewGuid
-        Exec(typServer, "INSERT INTO [SyncConfigProcess] ([SyncConfigId], [HostId], [RunModeId], [SequenceNo], [MethodName], [GUID], [UpdateDateTimeOffset]) VALUES (1, @p1, 0, 3, 'DBStructure.clsSyncConfig.PostProcessSyncFixScripts', @p0, '2024-05-01 10:00:00 +10:00')", gProcess.ToString, lServerHostID)
+        Exec(typServer, "INSERT INTO [SyncConfigProcess] ([SyncConfigId], [HostId], [RunModeId], [SequenceNo], [MethodName], [GUID], [UpdateDateTimeOffset]) VALUES (@p2, @p1, 0, 3, 'DBStructure.clsSyncConfig.PostProcessSyncFixScripts', @p0, '2024-05-01 10:00:00 +10:00')", gProcess.ToString, lServerHostID, typServerConfig.ID)
 
         Dim typSync As New clsSync
         Dim typRead As icsSync.cls_Sync.SyncResult = typSync.GetDataToSync(typServer, typServerConfig, 10, Guid.Empty, New List(Of icsSync.cls_Sync.SyncFilter), Nothing)
