@@ -130,7 +130,61 @@ CREATE TABLE [WMS_Warehouse] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(50) NULL,
     [Description] NVARCHAR(255) NULL,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NULL,
+    [ContactPerson] NVARCHAR(100) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LocalServerMachineName] NVARCHAR(100) NULL,
+    [OrderNumberPrefix] NVARCHAR(20) NULL,
+    [WarehouseImage] VARBINARY(MAX) NULL,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [BranchID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [SingleBinProduct] INT NOT NULL DEFAULT 0,
+    [InStocktake] INT NOT NULL DEFAULT 0,
+    [RequireDefaultBin] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [WIPBinLocationID] INT NOT NULL DEFAULT 0,
+    [FGBinLocationID] INT NOT NULL DEFAULT 0,
+    [ReceiptLocationID] INT NOT NULL DEFAULT 0,
+    [DespatchLocationID] INT NOT NULL DEFAULT 0,
+    [CrossDockBinLocationID] INT NOT NULL DEFAULT 0,
+    [RFBarcodeFlag] INT NOT NULL DEFAULT 0,
+    [OperatorPickFlag] INT NOT NULL DEFAULT 0,
+    [IsShipper] INT NOT NULL DEFAULT 0,
+    [ParentWarehouseID] INT NOT NULL DEFAULT 0,
+    [UseCycleCounting] INT NOT NULL DEFAULT 0,
+    [DropShipLocationID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [StkTransferAdjustmentsLocationID] INT NOT NULL DEFAULT 0,
+    [AllocationSequence] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_Warehouse_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WMS_WarehouseID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ContactPerson] NVARCHAR(100) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [WMS_WarehouseTargets] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL,
+    [TargetMonth] INT NOT NULL DEFAULT 0,
+    [AvgPerSale] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ItemsPerTxn] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [StoreTarget] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
 -- Users and their rights (ICS_Security): a user belongs to user groups, a group holds function
@@ -186,13 +240,40 @@ GO
 CREATE TABLE [TMS_Depot] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(100) NULL,
-    [Name] NVARCHAR(255) NULL
+    [Name] NVARCHAR(255) NULL,
+    [ContactPerson] NVARCHAR(255) NULL,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [BranchID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [RMWarehouseID] INT NOT NULL DEFAULT 0,
+    [TimeZoneID] INT NOT NULL DEFAULT 0,
+    [VirtualDepot] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [PickupDeliveryArea] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(100) NULL,
-    [Description] NVARCHAR(255) NULL
+    [Description] NVARCHAR(255) NULL,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [DeliveryZoneID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [OnforwardFlag] INT NOT NULL DEFAULT 0,
+    [OnforwarderID] INT NOT NULL DEFAULT 0,
+    [DepotFlag] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [PricingHeader] (
@@ -279,7 +360,12 @@ CREATE TABLE [PickupDeliveryArea_ML] (
     [PickupDeliveryAreaID] INT NOT NULL,
     [LanguageID] INT NOT NULL,
     [Code] NVARCHAR(100) NULL,
-    [Description] NVARCHAR(255) NULL
+    [Description] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL
 )
 GO
 -- Grid definitions: a grid's query ([SQL_Statements]) and its columns ([GridInfo]), both by Name.
@@ -341,5 +427,2701 @@ CREATE TABLE [Format] (
     [FormatTypeID] INT NOT NULL,
     [LanguageID] INT NOT NULL,
     [FormatString] NVARCHAR(100) NULL
+)
+GO
+-- Record locks (clsRecordLock): one row per record a user holds open for editing; RefTypeID is the
+-- RECORD_LOCK_TYPE parameter, ReferenceID (and _2 to _5, ReferenceDate) name the record.
+CREATE TABLE [RecordLock] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RefTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceDate] DATETIME NULL,
+    [ReferenceID_2] INT NOT NULL DEFAULT 0,
+    [ReferenceID_3] INT NOT NULL DEFAULT 0,
+    [ReferenceID_4] INT NOT NULL DEFAULT 0,
+    [ReferenceID_5] INT NOT NULL DEFAULT 0,
+    [ReferenceCode] NVARCHAR(100) NULL,
+    [WhenSet] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [SessionName] NVARCHAR(100) NULL,
+    [IsDisconnected] INT NOT NULL DEFAULT 0,
+    [DisconnectedDate] DATETIME NULL
+)
+GO
+-- Manufacturing: shifts (clsShift) and work centres (clsWorkCentre) with their preferred shifts
+-- (clsWorkCentreShift) and per-language text (clsWorkCentre_ML).
+CREATE TABLE [Shift] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Name] NVARCHAR(100) NULL,
+    [StartTime] DATETIME NULL,
+    [EndTime] DATETIME NULL,
+    [BreakMinutes] INT NOT NULL DEFAULT 0,
+    [OverallHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ReportingDateAdjust] INT NOT NULL DEFAULT 0,
+    [SpanMidnightFlag] INT NOT NULL DEFAULT 0,
+    [MondayFlag] INT NOT NULL DEFAULT 0,
+    [TuesdayFlag] INT NOT NULL DEFAULT 0,
+    [WednesdayFlag] INT NOT NULL DEFAULT 0,
+    [ThursdayFlag] INT NOT NULL DEFAULT 0,
+    [FridayFlag] INT NOT NULL DEFAULT 0,
+    [SaturdayFlag] INT NOT NULL DEFAULT 0,
+    [SundayFlag] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [AutoScheduleMinutes] INT NOT NULL DEFAULT 0,
+    [DailyOverheadPerc] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MealBreakDuration] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MealBreakAppliesAfter] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MealBreakIsAdded] INT NOT NULL DEFAULT 0,
+    [RDOBankDuration] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [RDOBankAppliesAfter] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [RDOBankIsAdded] INT NOT NULL DEFAULT 0,
+    [BreakForfeitDuration] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BreakForfeitAppliesAfter] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BreakForfeitIsAdded] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_WorkCentre] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [NoShifts] INT NOT NULL DEFAULT 0,
+    [HoursDay] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DirectHour] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OverheadPerc] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OverheadHour] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Offsite] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [PurchaseCategoryID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [MaxKGCapacity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MaxLitreCapacity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ShiftStartQuSetID] INT NOT NULL DEFAULT 0,
+    [ShiftFinishQuSetID] INT NOT NULL DEFAULT 0,
+    [IntervalQuSetID] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [FinGoodsWhsID] INT NOT NULL DEFAULT 0,
+    [ComponentsWhsID] INT NOT NULL DEFAULT 0,
+    [OffsetDays] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FinGoodsBinID] INT NOT NULL DEFAULT 0,
+    [GroupJobComplete] INT NOT NULL DEFAULT 0,
+    [ReportSequence] INT NOT NULL DEFAULT 0,
+    [OffsetIsStartDate] INT NOT NULL DEFAULT 0,
+    [OffsetStages] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EfficiencyPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsAutoComplete] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_WorkCentre_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkCentreID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [MFG_WorkCentreShift] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkCentreID] INT NOT NULL,
+    [ShiftID] INT NOT NULL,
+    [Preference] INT NOT NULL DEFAULT 0,
+    [SupervisorID] INT NOT NULL DEFAULT 0,
+    [QualityCheckUser] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PrintingFormat] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Report] NVARCHAR(MAX) NULL,
+    [SQL_Statement] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [DoNotRelease] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PrintingFormat_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrintingFormatID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Report] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [PrintingImage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrintingFormatID] INT NOT NULL,
+    [ImageID] INT NOT NULL
+)
+GO
+CREATE TABLE [Images] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [ImageContent] VARBINARY(MAX) NULL
+)
+GO
+-- Sales orders (clsSalesOrder): the header of each order; its number comes from the AUTO_NUMBER
+-- parameter SALES_ORDER.
+CREATE TABLE [SalesOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPickupFlag] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [DestinationManAddress] INT NOT NULL DEFAULT 0,
+    [DestinationName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [DestinationContactName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationTelephoneNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [OperationalStatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
+    [AllowPartialBackorders] INT NOT NULL DEFAULT 0,
+    [Operator] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExciseDutyAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsExciseExempt] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [ConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [TaxExemptFlag] INT NOT NULL DEFAULT 0,
+    [TaxExempt] NVARCHAR(255) NOT NULL DEFAULT '',
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [IsDirectInvoice] INT NOT NULL DEFAULT 0,
+    [IsCreditNote] INT NOT NULL DEFAULT 0,
+    [QuoteID] INT NOT NULL DEFAULT 0,
+    [CreditStock] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryRequired] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [DespatchedByID] INT NOT NULL DEFAULT 0,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField2] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField3] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [BulkPickSlipID] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0,
+    [TotalCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsImported] INT NOT NULL DEFAULT 0,
+    [OrderTypeID] INT NOT NULL DEFAULT 0,
+    [MFGWarehouseID] INT NOT NULL DEFAULT 0,
+    [ProFormaInvoiceID] INT NOT NULL DEFAULT 0,
+    [ExportedDate] DATETIME NULL,
+    [OrderChangedDate] DATETIME NULL,
+    [MaxNumberUsed] INT NOT NULL DEFAULT 0,
+    [OrderSourceID] INT NOT NULL DEFAULT 0,
+    [IncotermID] INT NOT NULL DEFAULT 0,
+    [ReceiverPort] NVARCHAR(255) NOT NULL DEFAULT '',
+    [WeighbridgeDocket] NVARCHAR(255) NOT NULL DEFAULT '',
+    [IndentPurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AllowReceiptByCarton] INT NOT NULL DEFAULT 0,
+    [ActualDespatchDate] DATETIME NULL,
+    [StockReOrderID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The GL calendar: one row a period of a GL year, with an open/closed status (a GL_PERIOD_STATUS
+-- Param ID) for the ledger as a whole and for each subledger; [FMS_GL_Calendar_ML] holds its names
+-- by language.
+CREATE TABLE [FMS_GL_Calendar] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [YearID] INT NOT NULL DEFAULT 0,
+    [GLPeriod] NVARCHAR(20) NULL,
+    [PeriodStartDate] DATETIME NULL,
+    [PeriodEndDate] DATETIME NULL,
+    [PeriodName] NVARCHAR(100) NULL,
+    [PeriodShortName] NVARCHAR(50) NULL,
+    [PeriodStatusID] INT NOT NULL DEFAULT 0,
+    [DebtorsReceiptsStatusID] INT NOT NULL DEFAULT 0,
+    [DebtorsInvoicingStatusID] INT NOT NULL DEFAULT 0,
+    [CreditorsInvoicesStatusID] INT NOT NULL DEFAULT 0,
+    [CreditorsPaymentsStatusID] INT NOT NULL DEFAULT 0,
+    [CreditorStatusID] INT NOT NULL DEFAULT 0,
+    [DebtorStatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_GL_Calendar_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FMS_GL_CalendarID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [PeriodName] NVARCHAR(100) NULL,
+    [PeriodShortName] NVARCHAR(50) NULL
+)
+GO
+CREATE TABLE [Prospect] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProspectNo] NVARCHAR(50) NULL,
+    [ProspectName] NVARCHAR(255) NULL,
+    [PostalAddressID] INT NOT NULL DEFAULT 0,
+    [PostalBranchID] INT NOT NULL DEFAULT 0,
+    [PostalContactPerson] NVARCHAR(255) NULL,
+    [OperationalAddressID] INT NOT NULL DEFAULT 0,
+    [OperationalBranchID] INT NOT NULL DEFAULT 0,
+    [OperationalContactPerson] NVARCHAR(255) NULL,
+    [OperationalSame] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(4000) NULL,
+    [CustomerGroupID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesGroupID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [Priority] INT NULL,
+    [EstimatedSaleValue] DECIMAL(18,4) NULL,
+    [EstimatedSaleDate] DATETIME NULL,
+    [ConfidenceOfSale] INT NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL,
+    [CreatedByUserID] INT NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Prospect_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProspectID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [ProspectNo] NVARCHAR(50) NULL,
+    [ProspectName] NVARCHAR(255) NULL,
+    [PostalContactPerson] NVARCHAR(255) NULL,
+    [OperationalContactPerson] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(4000) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [Telephone] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TelephoneTypeID] INT NULL,
+    [ReferenceID] INT NOT NULL,
+    [ReferenceType] INT NOT NULL,
+    [TelephoneNo] NVARCHAR(50) NULL,
+    [IsDefault] INT NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [Email] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmailTypeID] INT NULL,
+    [ReferenceID] INT NOT NULL,
+    [ReferenceType] INT NOT NULL,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [IsDefault] INT NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [Branch] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [ContactPerson] NVARCHAR(100) NULL,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [Branch_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BranchID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [ContactPerson] NVARCHAR(100) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL
+)
+GO
+-- Debtors (customers): one row a debtor, its text by language in [Debtor_ML].
+CREATE TABLE [Debtor] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorNo] NVARCHAR(255) NULL,
+    [DebtorName] NVARCHAR(255) NULL,
+    [PostalAddressID] INT NOT NULL DEFAULT 0,
+    [PostalBranchID] INT NOT NULL DEFAULT 0,
+    [PostalContactPerson] NVARCHAR(255) NULL,
+    [OperationalAddressID] INT NOT NULL DEFAULT 0,
+    [OperationalBranchID] INT NOT NULL DEFAULT 0,
+    [OperationalContactPerson] NVARCHAR(255) NULL,
+    [OperationalSame] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TermsID] INT NOT NULL DEFAULT 0,
+    [CreditTypeID] INT NOT NULL DEFAULT 0,
+    [CreditLimit] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GroupCreditLimit] INT NOT NULL DEFAULT 0,
+    [AccountStatusID] INT NOT NULL DEFAULT 0,
+    [CreditorAppicationlOnFile] INT NOT NULL DEFAULT 0,
+    [TaxExemptFlag] INT NOT NULL DEFAULT 0,
+    [TaxExempt] NVARCHAR(255) NULL,
+    [SalesDiscountPercentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SettlementDiscountPercentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsParent] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [CreditCheck] INT NOT NULL DEFAULT 0,
+    [PricingCodeID] INT NOT NULL DEFAULT 0,
+    [ProofOfDelivery] INT NOT NULL DEFAULT 0,
+    [MinimumOrderValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OrderNoRequired] INT NOT NULL DEFAULT 0,
+    [Partial_BackOrder] INT NOT NULL DEFAULT 0,
+    [InvoiceTypeID] INT NOT NULL DEFAULT 0,
+    [PrintInvoice] INT NOT NULL DEFAULT 0,
+    [InvoiceMethodID] INT NOT NULL DEFAULT 0,
+    [PaymentDetailID] INT NOT NULL DEFAULT 0,
+    [StatementPrint] INT NOT NULL DEFAULT 0,
+    [SalesGroupID] INT NOT NULL DEFAULT 0,
+    [SalesManID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [CustomGroupID] INT NOT NULL DEFAULT 0,
+    [DateOpened] DATETIME NULL,
+    [DateClosed] DATETIME NULL,
+    [DateReceivership] DATETIME NULL,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [CurrentBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [InsuranceFlag] INT NOT NULL DEFAULT 0,
+    [InsuranceChargeType] INT NOT NULL DEFAULT 0,
+    [ApplyDGRateFlag] INT NOT NULL DEFAULT 0,
+    [ApplyDGRateChargeType] INT NOT NULL DEFAULT 0,
+    [DebtorPricingMethod] INT NOT NULL DEFAULT 0,
+    [CostCentreID] INT NOT NULL DEFAULT 0,
+    [DefaultBank] NVARCHAR(255) NULL,
+    [DefaultBSB] NVARCHAR(255) NULL,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [FranchiseID] INT NOT NULL DEFAULT 0,
+    [DaysLateAllowed] INT NOT NULL DEFAULT 0,
+    [DaysEarlyAllowed] INT NOT NULL DEFAULT 0,
+    [PercUnderAllowed] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PercOverAllowed] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CN_Line_CubicMandatory] INT NOT NULL DEFAULT 0,
+    [CN_Line_WeightMandatory] INT NOT NULL DEFAULT 0,
+    [AutoPrintEDIConsignment] INT NOT NULL DEFAULT 0,
+    [AttachConnoteListToInvoiceEmail] INT NOT NULL DEFAULT 0,
+    [OverseasDebtor] INT NOT NULL DEFAULT 0,
+    [InvoiceIntervalID] INT NOT NULL DEFAULT 0,
+    [ConsignmentPricingMethod] INT NOT NULL DEFAULT 0,
+    [WeightBasicChargeMethod] INT NOT NULL DEFAULT 0,
+    [CompBranch] NVARCHAR(255) NULL,
+    [Logo] VARBINARY(MAX) NULL,
+    [UseLogoOnDespatchDoc] INT NOT NULL DEFAULT 0,
+    [DespatchCopyNames] NVARCHAR(255) NULL,
+    [OverrideDefaultDespatchCopyNames] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [AltCustomerGroupID] INT NOT NULL DEFAULT 0,
+    [AutoPrintConsignment] INT NOT NULL DEFAULT 0,
+    [ConsignPrinterName] NVARCHAR(255) NULL,
+    [AutoPrintConsignLabel] INT NOT NULL DEFAULT 0,
+    [LabelPrinterName] NVARCHAR(255) NULL,
+    [ItemCommodityID] INT NOT NULL DEFAULT 0,
+    [PalletCommodityID] INT NOT NULL DEFAULT 0,
+    [UseLogoDangerousGoodsDoc] INT NOT NULL DEFAULT 0,
+    [CustomMessageDG] NVARCHAR(255) NULL,
+    [UseCustomMessageDG] INT NOT NULL DEFAULT 0,
+    [FixedPricingDate] DATETIME NULL,
+    [DeliverySequenceInRun] INT NOT NULL DEFAULT 0,
+    [DocumentCopies] INT NOT NULL DEFAULT 0,
+    [StockReturnOnHold] INT NOT NULL DEFAULT 0,
+    [TradingName] NVARCHAR(255) NULL,
+    [DelivDocPrintPickFees] INT NOT NULL DEFAULT 0,
+    [DelivDocPrintFreightCharges] INT NOT NULL DEFAULT 0,
+    [DelivDocPrintProductSell] INT NOT NULL DEFAULT 0,
+    [MinShelfLifePerc] INT NOT NULL DEFAULT 0,
+    [ConsignBarcodeFmtID] INT NOT NULL DEFAULT 0,
+    [PromptAddConsignments] INT NOT NULL DEFAULT 0,
+    [ShowSKUInInvoiceAttachment] INT NOT NULL DEFAULT 0,
+    [WMSInvoicePrintingFormatID] INT NOT NULL DEFAULT 0,
+    [WMSInvoiceEmailFormatID] INT NOT NULL DEFAULT 0,
+    [ConsignmentPickupOptionID] INT NOT NULL DEFAULT 0,
+    [AttachInvoiceSummary] INT NOT NULL DEFAULT 0,
+    [StatementOutstandingInvOnly] INT NOT NULL DEFAULT 0,
+    [InvoiceParent] INT NOT NULL DEFAULT 0,
+    [FreeStorageDays] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Debtor_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [DebtorNo] NVARCHAR(255) NULL,
+    [DebtorName] NVARCHAR(255) NULL,
+    [PostalContactPerson] NVARCHAR(255) NULL,
+    [OperationalContactPerson] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TaxExempt] NVARCHAR(255) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [CompBranch] NVARCHAR(255) NULL
+)
+GO
+-- A debtor's GL accounts by location.
+CREATE TABLE [DebtorGLAccount] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorID] INT NOT NULL,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Transport (TMS): depots' text by language.
+CREATE TABLE [TMS_Depot_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DepotID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(100) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [ContactPerson] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TaskSchedule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ScheduleName] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Enabled] INT NOT NULL DEFAULT 0,
+    [AutoSchedule] INT NOT NULL DEFAULT 0,
+    [TaskID] INT NOT NULL DEFAULT 0,
+    [TaskType] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [SchedulerInstance] INT NOT NULL DEFAULT 0,
+    [ScheduleStart] DATETIME NULL,
+    [ScheduleEnd] DATETIME NULL,
+    [ScheduleType] INT NOT NULL DEFAULT 0,
+    [Seconds] INT NOT NULL DEFAULT 0,
+    [ExcludeWeekends] INT NOT NULL DEFAULT 0,
+    [WeekendType] INT NOT NULL DEFAULT 0,
+    [RunLastFirstDOM] INT NOT NULL DEFAULT 0,
+    [PrevFollMonth] INT NOT NULL DEFAULT 0,
+    [ScheduleStartTime] DATETIME NULL,
+    [ScheduleEndTime] DATETIME NULL,
+    [RunNow] INT NOT NULL DEFAULT 0,
+    [MaxRunTimeSeconds] INT NOT NULL DEFAULT 0,
+    [AbortNow] INT NOT NULL DEFAULT 0,
+    [MaxInstances] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [TaskScheduleDayTime] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TaskScheduleID] INT NOT NULL,
+    [SchedDay] INT NOT NULL DEFAULT 0,
+    [DayOfWeek] INT NOT NULL DEFAULT 0,
+    [TimeFrom] NVARCHAR(10) NULL,
+    [TimeTo] NVARCHAR(10) NULL,
+    [ShortMonthDayActionID] INT NOT NULL DEFAULT 0,
+    [WeekendActionID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TaskScheduleConfig] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TaskScheduleID] INT NOT NULL DEFAULT 0,
+    [TaskID] INT NOT NULL DEFAULT 0,
+    [TaskConfigID] INT NOT NULL DEFAULT 0,
+    [ConfigValue] NVARCHAR(4000) NULL,
+    [Template] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TaskScheduleGroups] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TaskScheduleID] INT NOT NULL,
+    [ScheduledTaskGroupID] INT NOT NULL
+)
+GO
+-- Creditors (suppliers): one row a creditor, its text by language in [Creditor_ML].
+CREATE TABLE [Creditor] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [PostalAddressID] INT NOT NULL DEFAULT 0,
+    [PostalBranchID] INT NOT NULL DEFAULT 0,
+    [PostalContactPerson] NVARCHAR(255) NULL,
+    [OperationalAddressID] INT NOT NULL DEFAULT 0,
+    [OperationalBranchID] INT NOT NULL DEFAULT 0,
+    [OperationalContactPerson] NVARCHAR(255) NULL,
+    [OperationalSame] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TermsID] INT NOT NULL DEFAULT 0,
+    [CreditorGroupID] INT NOT NULL DEFAULT 0,
+    [CreditorTypeID] INT NOT NULL DEFAULT 0,
+    [CreditLimit] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AccountStatusID] INT NOT NULL DEFAULT 0,
+    [SalesDiscountPercentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SettlementDiscountPercentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsParent] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [PaymentTypeID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [ABN] NVARCHAR(255) NULL,
+    [IsOverseasCreditor] INT NOT NULL DEFAULT 0,
+    [DateOpened] DATETIME NULL,
+    [DateClosed] DATETIME NULL,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [BankName] NVARCHAR(255) NULL,
+    [BSB] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [LodgementReference] NVARCHAR(255) NULL,
+    [CurrentBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [HourlyRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsMerchant] INT NOT NULL DEFAULT 0,
+    [IsSundry] INT NOT NULL DEFAULT 0,
+    [DaysLateAllowed] INT NOT NULL DEFAULT 0,
+    [DaysEarlyAllowed] INT NOT NULL DEFAULT 0,
+    [PercUnderAllowed] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PercOverAllowed] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CompBranch] NVARCHAR(255) NULL,
+    [GSTExempt] INT NOT NULL DEFAULT 0,
+    [DefaultPurchaseCategoryID] INT NOT NULL DEFAULT 0,
+    [TradingName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [Creditor_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [PostalContactPerson] NVARCHAR(255) NULL,
+    [OperationalContactPerson] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [CompBranch] NVARCHAR(255) NULL
+)
+GO
+-- A creditor's GL accounts by location.
+CREATE TABLE [CreditorGLAccount] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorID] INT NOT NULL,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0
+)
+GO
+-- WMS: bin locations of a warehouse, in areas ([WMS_WHArea]; a warehouse's default area has AreaCode DEFAULT).
+CREATE TABLE [WMS_BinLocation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BinClassID] INT NOT NULL DEFAULT 0,
+    [BinTypeID] INT NOT NULL DEFAULT 0,
+    [Aisle] INT NOT NULL DEFAULT 0,
+    [Bay] INT NOT NULL DEFAULT 0,
+    [Height] INT NOT NULL DEFAULT 0,
+    [WHAreaID] INT NOT NULL DEFAULT 0,
+    [AccessRatingID] INT NOT NULL DEFAULT 0,
+    [TemperatureZoneID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [RMS_CarriageID] INT NOT NULL DEFAULT 0,
+    [PickSequenceNo] INT NOT NULL DEFAULT 0,
+    [StorageType] INT NOT NULL DEFAULT 0,
+    [PickfaceFlag] INT NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [HeightDim] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [VolumeUse] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [WeightUse] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QuantityUse] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [WMS_BinLocation_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WMS_BinLocationID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [WMS_WHArea] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [AreaCode] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TemperatureZoneID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- Transport (TMS): consignments (one row a consignment note).
+CREATE TABLE [TMS_Consignment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Consignment_Number] NVARCHAR(255) NULL,
+    [Consignment_Reference] NVARCHAR(255) NULL,
+    [Consignment_Date] DATETIME NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NULL,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [SenderAddressID] INT NOT NULL DEFAULT 0,
+    [SenderManAddress] INT NOT NULL DEFAULT 0,
+    [SenderName] NVARCHAR(255) NULL,
+    [SenderContactName] NVARCHAR(255) NULL,
+    [SenderTelephoneNo] NVARCHAR(255) NULL,
+    [SenderAreaID] INT NOT NULL DEFAULT 0,
+    [PickupFlag] INT NOT NULL DEFAULT 0,
+    [PickupDate] DATETIME NULL,
+    [PickupTimeFrom] DATETIME NULL,
+    [PickupTimeTo] DATETIME NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverManAddress] INT NOT NULL DEFAULT 0,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverTelephoneNo] NVARCHAR(255) NULL,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [ActualDeliveryDate] DATETIME NULL,
+    [ActualDeliveryTime] DATETIME NULL,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [PhysicalStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NULL,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [PODRequiredFlag] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPAckGroupID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OrgSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OverrideSubTotal] INT NOT NULL DEFAULT 0,
+    [ExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(255) NULL,
+    [Forwarding_PreforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_OnforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_PreforwardingReference] NVARCHAR(255) NULL,
+    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL,
+    [PricingDetail] NVARCHAR(255) NULL,
+    [InsurerOfGoods] NVARCHAR(255) NULL,
+    [InsuredValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [AutoPickup] INT NOT NULL DEFAULT 0,
+    [AutoDelivery] INT NOT NULL DEFAULT 0,
+    [CubicWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CubicOnForwardWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeOnForwardWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CustomerManAddress] INT NOT NULL DEFAULT 0,
+    [CustomerAddress] NVARCHAR(255) NULL,
+    [CustomerContactName] NVARCHAR(255) NULL,
+    [CustomerName] NVARCHAR(255) NULL,
+    [CNQuoteID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ConsignImported] INT NOT NULL DEFAULT 0,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0,
+    [SealNo] NVARCHAR(255) NULL,
+    [PrintDate] DATETIME NULL,
+    [PrintCount] INT NOT NULL DEFAULT 0,
+    [ExtraChargeCalcDescription] NVARCHAR(MAX) NULL,
+    [ExtraChargesPricedOK] INT NOT NULL DEFAULT 0,
+    [ConsignmentCalcDescription] NVARCHAR(MAX) NULL,
+    [PricedOK] INT NOT NULL DEFAULT 0,
+    [BookInFlag] INT NOT NULL DEFAULT 0,
+    [ZeroCostConsignment] INT NOT NULL DEFAULT 0,
+    [IsConsolidatedChild] INT NOT NULL DEFAULT 0,
+    [IsConsolidatedParent] INT NOT NULL DEFAULT 0,
+    [ConsolidatedParentID] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [IsDamaged] INT NOT NULL DEFAULT 0,
+    [IsShort] INT NOT NULL DEFAULT 0,
+    [IsLate] INT NOT NULL DEFAULT 0,
+    [ReturnRequestID] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [IsSpecialRequirements] INT NOT NULL DEFAULT 0,
+    [PickupDepotID] INT NOT NULL DEFAULT 0,
+    [DeliveryDepotID] INT NOT NULL DEFAULT 0,
+    [Job_Reference] NVARCHAR(255) NULL,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [EDIResponseRequired] INT NOT NULL DEFAULT 0,
+    [TransitDays] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsOversizeLoad] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [IsHandUnload] INT NOT NULL DEFAULT 0,
+    [IsTailLift] INT NOT NULL DEFAULT 0,
+    [IsPhoneCall] INT NOT NULL DEFAULT 0,
+    [IsChepTransfer] INT NOT NULL DEFAULT 0,
+    [IsTimeslot] INT NOT NULL DEFAULT 0,
+    [IsPickupBooking] INT NOT NULL DEFAULT 0,
+    [LoadInterfaced] INT NOT NULL DEFAULT 0,
+    [LoadInterfacedDate] DATETIME NULL,
+    [PalletPickUpForConsignmentID] INT NOT NULL DEFAULT 0,
+    [RequiresPreDelivery] INT NOT NULL DEFAULT 0,
+    [PreDeliveryCompleted] INT NOT NULL DEFAULT 0,
+    [PreDeliveryBookinDate] DATETIME NULL,
+    [PreDeliveryRejected] INT NOT NULL DEFAULT 0,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0,
+    [TotalCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PickupArrivedDate] DATETIME NULL,
+    [PickupArrivedUserID] INT NOT NULL DEFAULT 0,
+    [ConsignmentPickupOptionID] INT NOT NULL DEFAULT 0,
+    [ActualPickupDate] DATETIME NULL,
+    [TotalWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalItems] INT NOT NULL DEFAULT 0,
+    [TotalCostWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ContainerPickupSenderID] INT NOT NULL DEFAULT 0,
+    [ContainerPickupDirectFlag] INT NOT NULL DEFAULT 0,
+    [ContainerDropOffReceiverID] INT NOT NULL DEFAULT 0,
+    [ContainerDropOffDirectFlag] INT NOT NULL DEFAULT 0,
+    [SenderResidentialFlag] INT NOT NULL DEFAULT 0,
+    [ReceiverResidentialFlag] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [LabelPrintCount] INT NOT NULL DEFAULT 0,
+    [DestinationDeliveredDate] DATETIME NULL,
+    [PickupAttempts] INT NOT NULL DEFAULT 0,
+    [PODID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DocumentTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GroupID] INT NOT NULL DEFAULT 0,
+    [CRMCategoryID] INT NOT NULL DEFAULT 0,
+    [CRMNoteID] INT NOT NULL DEFAULT 0,
+    [Template_Code] NVARCHAR(50) NULL,
+    [Template_Name] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [Template_Detail] NVARCHAR(MAX) NULL,
+    [Subject] NVARCHAR(255) NULL,
+    [Sender] NVARCHAR(255) NULL,
+    [ReceiverEmailTypeID] INT NOT NULL DEFAULT 0,
+    [SendAsOneEmail] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [EmailTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TemplateName] NVARCHAR(255) NULL,
+    [TemplateForID] INT NOT NULL DEFAULT 0,
+    [Sender] NVARCHAR(255) NULL,
+    [ReceiverEmailTypeID] INT NOT NULL DEFAULT 0,
+    [SenderEmailTypeID] INT NOT NULL DEFAULT 0,
+    [CCEmail] NVARCHAR(MAX) NULL,
+    [BCCEmail] NVARCHAR(MAX) NULL,
+    [ReplyTo] NVARCHAR(255) NULL,
+    [Subject] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(MAX) NULL,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL,
+    [Filename] NVARCHAR(255) NULL,
+    [DefaultPath] NVARCHAR(255) NULL,
+    [ShowSaveAsFlag] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [TemplateUserID] INT NOT NULL DEFAULT 0,
+    [UseSender] INT NOT NULL DEFAULT 0,
+    [UseSenderCC] INT NOT NULL DEFAULT 0,
+    [UseSenderBCC] INT NOT NULL DEFAULT 0,
+    [SendAsOneEmail] INT NOT NULL DEFAULT 0
+)
+GO
+-- WMS: a principal is a customer (CustomerID, a [Debtor]) whose stock the warehouses hold.
+CREATE TABLE [WMS_Principal] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 1,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [RFBarcodeFlag] INT NOT NULL DEFAULT 0,
+    [FreeStorageDays] INT NOT NULL DEFAULT 0,
+    [AllowPickSlipWithoutStock] INT NOT NULL DEFAULT 0,
+    [StorageCalcMethodID] INT NOT NULL DEFAULT 0,
+    [RequireSecurity] INT NOT NULL DEFAULT 0,
+    [UseCycleCounting] INT NOT NULL DEFAULT 0,
+    [CycleCountLength] INT NOT NULL DEFAULT 0,
+    [DespatchDocketFormatID] INT NOT NULL DEFAULT 0,
+    [BinScanPickFlag] INT NOT NULL DEFAULT 0,
+    [BinScanReceiptFlag] INT NOT NULL DEFAULT 0,
+    [BinScanMovementFlag] INT NOT NULL DEFAULT 0,
+    [WarnBinNotEmpty] INT NOT NULL DEFAULT 0,
+    [AllowCreateProduct] INT NOT NULL DEFAULT 0,
+    [HoldPickupInvoicesUntilDeliveryFlag] INT NOT NULL DEFAULT 0,
+    [PromptForShippingDetails] INT NOT NULL DEFAULT 0,
+    [ChargeReceiverForStorage] INT NOT NULL DEFAULT 0,
+    [DontPrintDeliveryDocket] INT NOT NULL DEFAULT 0,
+    [ExcludeFromStorageCharges] INT NOT NULL DEFAULT 0,
+    [AutoEmailDespatchDocket] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [RMS_Reservations] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RecordID] INT NOT NULL,
+    [FromDate] DATETIME NULL,
+    [ToDate] DATETIME NULL,
+    [ReservedByID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [Created] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ParentResID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverManAddress] INT NOT NULL DEFAULT 1,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverTelephoneNo] NVARCHAR(50) NULL,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [RMS_Transactions] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RecordID] INT NOT NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [TransactionDate] DATETIME NULL,
+    [TransactionType] INT NOT NULL,
+    [TransactionUserID] INT NOT NULL DEFAULT 0,
+    [SignoutUserID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase requests (clsPurchaseRequest): a header numbered by the AUTO_NUMBER parameter
+-- PURCHASE_REQUEST, and its lines.
+CREATE TABLE [PurchaseRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequestNo] NVARCHAR(50) NULL,
+    [RequestTypeID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(100) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ReceiverManFlag] INT NOT NULL DEFAULT 0,
+    [ReceiverName] NVARCHAR(100) NULL,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverContact] NVARCHAR(100) NULL,
+    [ReceiverTelephone] NVARCHAR(50) NULL,
+    [RequiredDate] DATETIME NULL,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [EmergencyFlag] INT NOT NULL DEFAULT 0,
+    [EmergencyReasonID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [RequestNotes] NVARCHAR(1000) NULL,
+    [RequestDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [ApprovedByID] INT NOT NULL DEFAULT 0,
+    [ApprovedDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [PurchaseRequestLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] NVARCHAR(20) NULL,
+    [PurchaseRequestID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [QtyRequested] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyRequested] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyApproved] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyApproved] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [RequiredDate] DATETIME NULL,
+    [ApprovedDate] DATETIME NULL,
+    [ApprovedByID] INT NOT NULL DEFAULT 0,
+    [LineStatusID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LineExtendedCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(1000) NULL
+)
+GO
+CREATE TABLE [TMS_ConsignmentLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [CommodityID] INT NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletTypeID] INT NOT NULL DEFAULT 0,
+    [PalletSpaces] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CubicWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargingMethodID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeFixedAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MinChargeAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPackGroupID] INT NOT NULL DEFAULT 0,
+    [DGPackTypeDesc] NVARCHAR(255) NULL,
+    [DGNumberOfPacks] INT NOT NULL DEFAULT 0,
+    [DGQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DG_UOMID] INT NOT NULL DEFAULT 0,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [DGFreightFlag] INT NOT NULL DEFAULT 0,
+    [DGWeightValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DGWeightType] NVARCHAR(255) NULL,
+    [CommodityDetailDesc] NVARCHAR(MAX) NULL,
+    [CalcDescription] NVARCHAR(MAX) NULL,
+    [PricedOK] INT NOT NULL DEFAULT 0,
+    [ConsignmentChildID] INT NOT NULL DEFAULT 0,
+    [StartAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EndAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Density] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [UnitQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [CostWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ManualPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UseManualPrice] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNItemLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentLineID] INT NOT NULL DEFAULT 0,
+    [ItemNo] INT NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletSpaces] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DGWeightValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [LastScanDate] DATETIME NULL,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [Barcode2D] NVARCHAR(255) NULL,
+    [ArticleNumber] NVARCHAR(255) NULL,
+    [PODID] INT NOT NULL DEFAULT 0,
+    [ChildCNItemLineID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentPlanning] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LocationReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [LocationReferenceID] INT NOT NULL DEFAULT 0,
+    [InProposedFlag] INT NOT NULL DEFAULT 0,
+    [OutProposedFlag] INT NOT NULL DEFAULT 0,
+    [InActualFlag] INT NOT NULL DEFAULT 0,
+    [OutActualFlag] INT NOT NULL DEFAULT 0,
+    [LastMovementDate] DATETIME NULL,
+    [CNItemLineID] INT NOT NULL DEFAULT 0,
+    [ActualArrivalTime] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_ManifestLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [CNItemLineID] INT NOT NULL DEFAULT 0,
+    [LineStatusID] INT NOT NULL DEFAULT 0,
+    [OrderPosition] INT NOT NULL DEFAULT 0,
+    [ManifestActivityID] INT NOT NULL DEFAULT 0,
+    [LocalManifestCalculationMethodID] INT NOT NULL DEFAULT 0,
+    [GPSStatusID] INT NOT NULL DEFAULT 0,
+    [ManifestType] INT NOT NULL DEFAULT 0,
+    [ManifestFleetID] INT NOT NULL DEFAULT 0,
+    [ActualArrivalTime] DATETIME NULL,
+    [PrevPlanningID] INT NOT NULL DEFAULT 0,
+    [NextPlanningID] INT NOT NULL DEFAULT 0,
+    [LastMovementDate] DATETIME NULL
+)
+GO
+-- The e-mail queue (clsEmailLog): a header numbered by the AUTO_NUMBER parameter EMAIL_LOG_HEADER,
+-- one line per document to mail; SMSLog rows are copied from it for types with an SMS template.
+CREATE TABLE [EmailLogHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RunningNo] NVARCHAR(50) NULL,
+    [RunningTypeID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL,
+    [Note] NVARCHAR(MAX) NULL,
+    [EmailMessage] NVARCHAR(MAX) NULL,
+    [EmailAndExportType] INT NULL
+)
+GO
+CREATE TABLE [EmailLogLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [HeaderID] INT NOT NULL DEFAULT 0,
+    [Subject] NVARCHAR(255) NULL,
+    [Sender] NVARCHAR(255) NULL,
+    [Receiver] NVARCHAR(MAX) NULL,
+    [CC] NVARCHAR(MAX) NULL,
+    [BCC] NVARCHAR(MAX) NULL,
+    [ReplyTo] NVARCHAR(255) NULL,
+    [RefID] INT NOT NULL DEFAULT 0,
+    [RefNo] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [Emailbody] NVARCHAR(MAX) NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [GroupID] INT NOT NULL DEFAULT 0,
+    [GroupStatusID] INT NOT NULL DEFAULT 0,
+    [ScheduleTime] DATETIME NULL,
+    [SendAsOneEmail] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SMSTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TemplateForID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [SMSLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocumentTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentNo] NVARCHAR(255) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL
+)
+GO
+-- GL journals: a header (numbered by the AUTO_NUMBER parameters PRE_JOURNAL for its folio and
+-- JOURNAL for its number), its lines, and the GL distributions the lines make.
+CREATE TABLE [FMS_JournalHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JournalNo] NVARCHAR(50) NULL,
+    [FolioNo] NVARCHAR(50) NULL,
+    [JournalTypeID] INT NOT NULL DEFAULT 0,
+    [JournalReference] NVARCHAR(255) NULL,
+    [ReverseJournalReferenceID] INT NOT NULL DEFAULT 0,
+    [JournalDescription] NVARCHAR(255) NULL,
+    [ReviewProcessStatusID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GL_PeriodID] INT NOT NULL DEFAULT 0,
+    [JournalDate] DATETIME NULL,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [ApprovedDate] DATETIME NULL,
+    [ApprovedByID] INT NOT NULL DEFAULT 0,
+    [PostedDate] DATETIME NULL,
+    [PostedByID] INT NOT NULL DEFAULT 0,
+    [BatchNo] NVARCHAR(50) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [IsBankRec] INT NOT NULL DEFAULT 0,
+    [LastUpdateDate] DATETIME NULL,
+    [LastUpdateByID] INT NOT NULL DEFAULT 0,
+    [SalePurchaseFlag] INT NOT NULL DEFAULT 0,
+    [TaxInclusiveFlag] INT NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxOverrideFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_JournalDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JournalHeaderID] INT NOT NULL,
+    [JournalLineNo] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [IsReconciled] INT NOT NULL DEFAULT 0,
+    [ParentJournalID] INT NOT NULL DEFAULT 0,
+    [EnteredAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BASCategoryID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_DistributionDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocumentRefID] INT NOT NULL DEFAULT 0,
+    [DocumentTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentDate] DATETIME NULL,
+    [GL_PeriodID] INT NOT NULL DEFAULT 0,
+    [JournalHeaderID] INT NOT NULL DEFAULT 0,
+    [JournalLineID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [DocumentPeriodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Priority] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FixedAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [Override] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [AutoPopulated] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedByContext] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0,
+    [ConsignmentContainerID] INT NOT NULL DEFAULT 0,
+    [ApplyFuelLevy] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [QuoteID] INT NOT NULL DEFAULT 0,
+    [OnforwardCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OverrideOnforwardCost] INT NOT NULL DEFAULT 0,
+    [PreForwardCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OverridePreforwardCost] INT NOT NULL DEFAULT 0,
+    [ShippingCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SubContractorCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LinehaulCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExtraCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Forwarding_OnforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_ConsignmentContainer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [CNItemLineID] INT NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0,
+    [PickupOffsiteTypeID] INT NOT NULL DEFAULT 0,
+    [ReturnOffsiteTypeID] INT NOT NULL DEFAULT 0,
+    [DehireDueDate] DATETIME NULL,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0,
+    [PickupSenderID] INT NOT NULL DEFAULT 0,
+    [PickupDirectFlag] INT NOT NULL DEFAULT 0,
+    [DropOffReceiverID] INT NOT NULL DEFAULT 0,
+    [DropOffDirectFlag] INT NOT NULL DEFAULT 0
+)
+GO
+-- A product's units of measure: UOMID is a UNIT_OF_MEASURE [Param] row; ConversionQty turns one of
+-- the unit into stock on hand units.
+CREATE TABLE [ProdAltUOM] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [ConversionQty] DECIMAL(18,6) NOT NULL DEFAULT 1,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Volume] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PrincipalBarcode] NVARCHAR(50) NULL,
+    [GTINBarcode] NVARCHAR(50) NULL,
+    [SKU] NVARCHAR(50) NULL,
+    [ListPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ListPriceDate] DATETIME NULL,
+    [Saleable] INT NOT NULL DEFAULT 1,
+    [Active] INT NOT NULL DEFAULT 1,
+    [CostPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MinFillWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MaxFillWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TargetWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DeclaredWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsAltSalesUOM] INT NOT NULL DEFAULT 0,
+    [CommodityID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_SupplierProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(50) NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [POSGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSGroupScreen] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSScreenID] INT NOT NULL,
+    [POSGroupID] INT NOT NULL
+)
+GO
+CREATE TABLE [POSScreen] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [POSTerminalGroupScreen] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSTerminalGroupID] INT NOT NULL,
+    [POSScreenID] INT NOT NULL
+)
+GO
+CREATE TABLE [POSTerminalGroupMachine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSTerminalGroupID] INT NOT NULL,
+    [MachineName] NVARCHAR(255) NULL,
+    [FriendlyName] NVARCHAR(255) NULL,
+    [TillID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [POSEmployeeGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [NotLoggedInGroup] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [POSEmployeeGroupEmployee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSEmployeeGroupID] INT NOT NULL,
+    [EmployeeID] INT NOT NULL
+)
+GO
+CREATE TABLE [POSEmployeeGroupFunction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSEmployeeGroupID] INT NOT NULL,
+    [ReferenceTypeID] INT NOT NULL,
+    [ReferenceID] INT NOT NULL
+)
+GO
+CREATE TABLE [POSAttribute] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceID] INT NOT NULL,
+    [ReferenceTypeID] INT NOT NULL,
+    [AttributeName] NVARCHAR(255) NULL,
+    [AttributeValue] NVARCHAR(4000) NULL
+)
+GO
+CREATE TABLE [POSDataBinding] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceID] INT NOT NULL,
+    [ReferenceTypeID] INT NOT NULL,
+    [ReferencePropertyName] NVARCHAR(255) NULL,
+    [BindingDataSource] NVARCHAR(255) NULL,
+    [BindingMember] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [Support_Notes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TxnNo] NVARCHAR(255) NULL,
+    [TxnDate] DATETIME NULL,
+    [TxnTime] DATETIME NULL,
+    [EnteredDate] DATETIME NULL,
+    [EstCompDate] DATETIME NULL,
+    [CompletedDate] DATETIME NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [AllocatedToID] INT NOT NULL DEFAULT 0,
+    [FollowUpByID] INT NOT NULL DEFAULT 0,
+    [Contact] NVARCHAR(255) NULL,
+    [SupplierContact] NVARCHAR(255) NULL,
+    [ReportedBy] NVARCHAR(255) NULL,
+    [CustReference] NVARCHAR(255) NULL,
+    [ModDescription] NVARCHAR(255) NULL,
+    [ModDetailDescription] NVARCHAR(4000) NULL,
+    [NoteDescription] NVARCHAR(255) NULL,
+    [FollowUpDescription] NVARCHAR(255) NULL,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [PriorityID] INT NOT NULL DEFAULT 0,
+    [CodeID] INT NOT NULL DEFAULT 0,
+    [Detail] NVARCHAR(4000) NULL,
+    [FixDetail] NVARCHAR(4000) NULL,
+    [InvoiceDesc] NVARCHAR(255) NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [InvoiceTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [InvoiceDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [FinStatusID] INT NOT NULL DEFAULT 0,
+    [SpecificationDoc] NVARCHAR(255) NULL,
+    [TotalHrs] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeableFlag] INT NOT NULL DEFAULT 0,
+    [EmailedToLP] INT NOT NULL DEFAULT 0,
+    [ChargeByFlag] INT NOT NULL DEFAULT 0,
+    [SingleUnitChargeFlag] INT NOT NULL DEFAULT 0,
+    [EffectPeriodSupportFlag] INT NOT NULL DEFAULT 0,
+    [ChargeHrs] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeSub] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeGST] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SupportIncAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FollowupDate] DATETIME NULL,
+    [CreatedDateTime] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [CreatedByUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedByUserID] INT NOT NULL DEFAULT 0,
+    [NumRemindersSent] INT NOT NULL DEFAULT 0,
+    [LastReminderSent] DATETIME NULL,
+    [ExternalSysLink] NVARCHAR(255) NULL,
+    [ExternalSysEmailLink] NVARCHAR(255) NULL,
+    [StatusNote] NVARCHAR(255) NULL,
+    [EmailedToTRL] INT NOT NULL DEFAULT 0,
+    [EmailedToJira] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SupportLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNoteID] INT NOT NULL DEFAULT 0,
+    [LineType] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [TransactionDate] DATETIME NULL,
+    [LineDetail] NVARCHAR(4000) NULL,
+    [Hours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Extension] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [SupportTask] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNotesID] INT NOT NULL DEFAULT 0,
+    [CodeID] INT NOT NULL DEFAULT 0,
+    [ProgressionID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [AssignedTo] INT NOT NULL DEFAULT 0,
+    [EnteredBy] INT NOT NULL DEFAULT 0,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [FollowUpDate] DATETIME NULL,
+    [CompletionDate] DATETIME NULL,
+    [CompletionDate_Estimation] DATETIME NULL,
+    [Detail] NVARCHAR(4000) NULL,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [NumRemindersSent] INT NOT NULL DEFAULT 0,
+    [LastReminderSent] DATETIME NULL
+)
+GO
+CREATE TABLE [SupportIncidentDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNotesID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [BatchSerialID] INT NOT NULL DEFAULT 0,
+    [BatchSerial] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MFGDate] DATETIME NULL,
+    [Notes] NVARCHAR(4000) NULL,
+    [DetailHistory] NVARCHAR(4000) NULL,
+    [TimeReceived] DATETIME NULL,
+    [IncidentNumber] NVARCHAR(255) NULL,
+    [ProgressionStatusID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [ClassID] INT NOT NULL DEFAULT 0,
+    [IssueRelatedToEnum] INT NOT NULL DEFAULT 0,
+    [Comp_ProductID] INT NOT NULL DEFAULT 0,
+    [Comp_BatchSerialID] INT NOT NULL DEFAULT 0,
+    [Comp_BatchSerial] NVARCHAR(255) NULL,
+    [Comp_UseByDate] DATETIME NULL,
+    [Comp_MFGDate] DATETIME NULL,
+    [Comp_ProductCode] NVARCHAR(255) NULL,
+    [Comp_ProductDesc] NVARCHAR(255) NULL,
+    [ProductCode] NVARCHAR(255) NULL,
+    [ProductDesc] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [SupportStatusHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNoteID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [StatusChangedDate] DATETIME NULL,
+    [StatusChangedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [SupportFollowUpHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNoteID] INT NOT NULL DEFAULT 0,
+    [FollowUpDate] DATETIME NULL,
+    [FollowUpDescription] NVARCHAR(255) NULL,
+    [FollowUpAllocateToID] INT NOT NULL DEFAULT 0,
+    [FollowUpPriorityID] INT NOT NULL DEFAULT 0,
+    [FollowUpStatusID] INT NOT NULL DEFAULT 0,
+    [FollowUpEnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [PickupDeliveryAreaDepot] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [IsDefault] INT NOT NULL DEFAULT 0
+)
+GO
+-- Products: the ML columns (Code, descriptions, notes) are also in [Product_ML] by language.
+CREATE TABLE [Product] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [LongDescription] NVARCHAR(255) NULL,
+    [ShortDescription] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [SalesNotes] NVARCHAR(MAX) NULL,
+    [SalesDescription] NVARCHAR(255) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductTypeID] INT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGPackGroupID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [TraceabilityID] INT NOT NULL DEFAULT 0,
+    [NonInventoryItem] INT NOT NULL DEFAULT 0,
+    [NonSaleableItem] INT NOT NULL DEFAULT 0,
+    [BuyItem] INT NOT NULL DEFAULT 0,
+    [MakeItem] INT NOT NULL DEFAULT 0,
+    [SOH_UOMID] INT NOT NULL DEFAULT 0,
+    [Purchase_UOMID] INT NOT NULL DEFAULT 0,
+    [Storage_UOMID] INT NOT NULL DEFAULT 0,
+    [Sales_UOMID] INT NOT NULL DEFAULT 0,
+    [Shipping_UOMID] INT NOT NULL DEFAULT 0,
+    [TaxRateID] INT NOT NULL DEFAULT 0,
+    [PackSize] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CostPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [KiloPriced] INT NOT NULL DEFAULT 0,
+    [FIFOAlertDays] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [DateCreated] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [DGEPGNumber] NVARCHAR(255) NULL,
+    [DGPackTypeUOMID] INT NOT NULL DEFAULT 0,
+    [FlashPoint] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Hazchem] NVARCHAR(255) NULL,
+    [SDSEffectiveDate] DATETIME NULL,
+    [IMDGCodePageNo] NVARCHAR(255) NULL,
+    [ProtectionID] INT NOT NULL DEFAULT 0,
+    [PoisonSchedule] NVARCHAR(255) NULL,
+    [ContainerType] NVARCHAR(255) NULL,
+    [SpecificGravity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExciseDutyID] INT NOT NULL DEFAULT 0,
+    [LastCostDate] DATETIME NULL,
+    [LastPurchaseCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastPurchaseDate] DATETIME NULL,
+    [LastLabourCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastOverheadCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastMaterialCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastExternalProcCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastPackagingCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastProductionDate] DATETIME NULL,
+    [LastLandedCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [AlwaysPackaged] INT NOT NULL DEFAULT 0,
+    [ShelfLifeInterval] INT NOT NULL DEFAULT 0,
+    [ShelfLifeIntervalID] INT NOT NULL DEFAULT 0,
+    [MfgDateRequired] INT NOT NULL DEFAULT 0,
+    [Wastage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [RcptTestInterval] INT NOT NULL DEFAULT 0,
+    [RcptTestIntervalID] INT NOT NULL DEFAULT 0,
+    [LastRcptTestDate] DATETIME NULL,
+    [COARequired] INT NOT NULL DEFAULT 0,
+    [MandQARelease] INT NOT NULL DEFAULT 0,
+    [ReceiptQuSetID] INT NOT NULL DEFAULT 0,
+    [CompletionQuSetID] INT NOT NULL DEFAULT 0,
+    [DespatchQuSetID] INT NOT NULL DEFAULT 0,
+    [BatchStartQuSetID] INT NOT NULL DEFAULT 0,
+    [BatchFinishQuSetID] INT NOT NULL DEFAULT 0,
+    [BatchIntervalQuSetID] INT NOT NULL DEFAULT 0,
+    [ShiftStartQuSetID] INT NOT NULL DEFAULT 0,
+    [ShiftFinishQuSetID] INT NOT NULL DEFAULT 0,
+    [BatchIssueQuSetID] INT NOT NULL DEFAULT 0,
+    [NoMixedPackages] INT NOT NULL DEFAULT 0,
+    [QATestInterval] INT NOT NULL DEFAULT 0,
+    [PurchaserID] INT NOT NULL DEFAULT 0,
+    [CostMethodID] INT NOT NULL DEFAULT 0,
+    [PackagePrefixID] INT NOT NULL DEFAULT 0,
+    [ServingSize] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PosRelDateFormatID] INT NOT NULL DEFAULT 0,
+    [IsPrototypeFlag] INT NOT NULL DEFAULT 0,
+    [PurchasingOfficerID] INT NOT NULL DEFAULT 0,
+    [PurchasingMethodID] INT NOT NULL DEFAULT 0,
+    [ReplenishMethodID] INT NOT NULL DEFAULT 0,
+    [SundryItem] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [FileMakerExternalID] INT NOT NULL DEFAULT 0,
+    [ProductLineID] INT NOT NULL DEFAULT 0,
+    [ProductSeriesID] INT NOT NULL DEFAULT 0,
+    [InwardScanTypeID] INT NOT NULL DEFAULT 0,
+    [OutwardScanTypeID] INT NOT NULL DEFAULT 0,
+    [StocktakeScanTypeID] INT NOT NULL DEFAULT 0,
+    [MovementScanTypeID] INT NOT NULL DEFAULT 0,
+    [FreeStorageDays] INT NOT NULL DEFAULT 0,
+    [SerialBatchLength] INT NOT NULL DEFAULT 0,
+    [StorageProdGroupID] INT NOT NULL DEFAULT 0,
+    [DefaultSalesOrderTypeID] INT NOT NULL DEFAULT 0,
+    [ProductSalesGroupID] INT NOT NULL DEFAULT 0,
+    [ProductFinanceGroupID] INT NOT NULL DEFAULT 0,
+    [PriorityReleaseFlag] INT NOT NULL DEFAULT 0,
+    [IsKitProduct] INT NOT NULL DEFAULT 0,
+    [IsKitAssembledPrePick] INT NOT NULL DEFAULT 0,
+    [KitDescription] NVARCHAR(MAX) NULL,
+    [WEBBodyText] NVARCHAR(MAX) NULL,
+    [CycleCountCategoryID] INT NOT NULL DEFAULT 0,
+    [AcceptableCountVariance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [WMSProductID] INT NOT NULL DEFAULT 0,
+    [ProductColourObjectID] INT NOT NULL DEFAULT 0,
+    [ProductColourObjectID2] INT NOT NULL DEFAULT 0,
+    [ProductColourObjectID3] INT NOT NULL DEFAULT 0,
+    [ProductMaterialID] INT NOT NULL DEFAULT 0,
+    [ProductColourID] INT NOT NULL DEFAULT 0,
+    [MFGProgrammingCode] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ProductStatsGroupID] INT NOT NULL DEFAULT 0,
+    [IsAccessoryKit] INT NOT NULL DEFAULT 0,
+    [ProductSizeID] INT NOT NULL DEFAULT 0,
+    [ProductStyleID] INT NOT NULL DEFAULT 0,
+    [DepartmentID] INT NOT NULL DEFAULT 0,
+    [useMFGProductGrainOrientation] INT NOT NULL DEFAULT 0,
+    [WeightTowball] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [WeightTare] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [WeightLoading] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IncludeSlipSheet] INT NOT NULL DEFAULT 0,
+    [ProductImage] VARBINARY(MAX) NULL
+)
+GO
+CREATE TABLE [Product_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(255) NULL,
+    [LongDescription] NVARCHAR(255) NULL,
+    [ShortDescription] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [SalesNotes] NVARCHAR(255) NULL,
+    [SalesDescription] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [UserGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ManagerID] INT NULL
+)
+GO
+CREATE TABLE [TMS_Manifest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestNumber] NVARCHAR(255) NULL,
+    [DateEntered] DATETIME NULL,
+    [FromDepotID] INT NOT NULL DEFAULT 0,
+    [ToDepotID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EstStartDateTime] DATETIME NULL,
+    [EstFinishDateTime] DATETIME NULL,
+    [ActStartDateTime] DATETIME NULL,
+    [ActFinishDateTime] DATETIME NULL,
+    [StartOdometer] INT NOT NULL DEFAULT 0,
+    [FinishOdometer] INT NOT NULL DEFAULT 0,
+    [RouteCodeID] INT NOT NULL DEFAULT 0,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [LoadTypeID] INT NOT NULL DEFAULT 0,
+    [LoadedBy] NVARCHAR(255) NULL,
+    [SealNumber] NVARCHAR(255) NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [TruckID] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [SubcontractorRegNo] NVARCHAR(255) NULL,
+    [SubcontractorInvoiceRef] NVARCHAR(255) NULL,
+    [SubcontractorCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [Vessel] NVARCHAR(255) NULL,
+    [CarrierInvoiceRef] NVARCHAR(255) NULL,
+    [CarrierCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(255) NULL,
+    [ManifestKilometres] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ManifestHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [FromLocationType] INT NOT NULL DEFAULT 0,
+    [ToLocationType] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [OverrideCarrierCost] INT NOT NULL DEFAULT 0,
+    [OverrideSubCost] INT NOT NULL DEFAULT 0,
+    [TotalCosts] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsParent] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [BulkSlipPrintNeededFlag] INT NOT NULL DEFAULT 0,
+    [ChargedHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [IsDriverToldStartTime] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [PrintCount] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedFlag] INT NOT NULL DEFAULT 0,
+    [SentToCarrierFlag] INT NOT NULL DEFAULT 0,
+    [ExternalReference] NVARCHAR(255) NULL,
+    [TotalRevenue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [ExportedToFleetManager] INT NOT NULL DEFAULT 0,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [CarrierInvoiceID] INT NOT NULL DEFAULT 0,
+    [DepartmentID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestContainer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ContainerNo] NVARCHAR(255) NULL,
+    [SealNo] NVARCHAR(255) NULL,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [DeHire] NVARCHAR(255) NULL,
+    [ContainerID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestExtraCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Quantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Override] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestFleet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletSpaces] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Consignments] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestDriver] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [MainDriver] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestTimes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [EstStartTime] DATETIME NULL,
+    [EstEndTime] DATETIME NULL,
+    [ActStartTime] DATETIME NULL,
+    [ActEndTime] DATETIME NULL,
+    [ActStartOdo] INT NOT NULL DEFAULT 0,
+    [ActEndOdo] INT NOT NULL DEFAULT 0,
+    [RowOrder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestDeliveryRun] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ProdReportGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GroupID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [LockedProducts] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Transport (TMS): container tracking statuses (eTMSContainerStatus in NumField1), read once per process by clsTMSContainerStatusVar.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CONTAINER_TRACKING_STATUS', 'PROPOSED', 'Proposed', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CONTAINER_TRACKING_STATUS', 'DEPARTED', 'Departed', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CONTAINER_TRACKING_STATUS', 'INTRANSIT', 'In transit', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CONTAINER_TRACKING_STATUS', 'ARRIVED', 'Arrived', 4)
+GO
+-- Stock: every change of stock on hand is a [WMS_StockTransaction] (TransactionType a StockTransType,
+-- ReferenceID its document, e.g. a [WMS_StockAdjustment] numbered by the AUTO_NUMBER STOCK_ADJUSTMENT).
+CREATE TABLE [WMS_StockAdjustment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AdjustmentNo] NVARCHAR(20) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [AdjustmentDate] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ActualAdjustmentDate] DATETIME NULL
+)
+GO
+CREATE TABLE [WMS_StockAdjustmentLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockAdjustmentID] INT NOT NULL DEFAULT 0,
+    [ProductCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [StockTransactionID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(50) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TransactionDate] DATETIME NULL,
+    [TransactionType] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ManualReason] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TransactionQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DocumentDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [ReferenceDetailLineID] INT NOT NULL DEFAULT 0,
+    [NonTraceSerialBatch] NVARCHAR(50) NULL,
+    [isImported] INT NOT NULL DEFAULT 0,
+    [DateExported] DATETIME NULL,
+    [isExported] INT NOT NULL DEFAULT 0,
+    [IsProcessed] INT NOT NULL DEFAULT 0
+)
+GO
+-- Transport (TMS): drivers, fleet (vehicles) and vehicle types, each with its text by language.
+CREATE TABLE [TMS_Driver] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [LicenseTypeID] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [Position] NVARCHAR(255) NULL,
+    [Comments] NVARCHAR(255) NULL,
+    [EmployeeNotes] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [EmployeeGroupID] INT NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL,
+    [Salary] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Allowance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ContractID] INT NOT NULL DEFAULT 0,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [TelephoneNo] NVARCHAR(255) NULL,
+    [AltPhoneNo] NVARCHAR(255) NULL,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [LicenseStateID] INT NOT NULL DEFAULT 0,
+    [LicenseExpiryDate] DATETIME NULL,
+    [LicenseCheckDate] DATETIME NULL,
+    [DOB] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [MedCheckIntervalID] INT NOT NULL DEFAULT 0,
+    [MedicalOKFlag] INT NOT NULL DEFAULT 0,
+    [LastMedicalDate] DATETIME NULL,
+    [NextMedicalDue] DATETIME NULL,
+    [MedicalNotes] NVARCHAR(255) NULL,
+    [IndustryBFMAccr] INT NOT NULL DEFAULT 0,
+    [AccreditationNo] NVARCHAR(255) NULL,
+    [AccreditationCourseID] INT NOT NULL DEFAULT 0,
+    [DateIndustryAccred] DATETIME NULL,
+    [CompanyBFMAccr] INT NOT NULL DEFAULT 0,
+    [DateCompanyAccred] DATETIME NULL,
+    [LicenceNo] NVARCHAR(255) NULL,
+    [GPSDriverID] NVARCHAR(255) NULL,
+    [GPSPinCode] NVARCHAR(255) NULL,
+    [GPSLastUpdated] DATETIME NULL,
+    [Surname] NVARCHAR(255) NULL,
+    [FirstName] NVARCHAR(255) NULL,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [HourlyRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LoginQuSetID] INT NOT NULL DEFAULT 0,
+    [LogoffQuSetID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_Driver_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [Position] NVARCHAR(255) NULL,
+    [Comments] NVARCHAR(255) NULL,
+    [EmployeeNotes] NVARCHAR(255) NULL,
+    [Surname] NVARCHAR(255) NULL,
+    [Firstname] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [Fleet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FleetNo] NVARCHAR(255) NULL,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [VehicleMakeID] INT NOT NULL DEFAULT 0,
+    [VehicleModelID] INT NOT NULL DEFAULT 0,
+    [FleetStatusID] INT NOT NULL DEFAULT 0,
+    [RegistrationNo] NVARCHAR(255) NULL,
+    [RegisteredStateID] INT NOT NULL DEFAULT 0,
+    [InServiceDate] DATETIME NULL,
+    [OutServiceDate] DATETIME NULL,
+    [YearFirstRegistered] INT NOT NULL DEFAULT 0,
+    [GCM] INT NOT NULL DEFAULT 0,
+    [GVM] INT NOT NULL DEFAULT 0,
+    [YearManufacture] INT NOT NULL DEFAULT 0,
+    [Tare] INT NOT NULL DEFAULT 0,
+    [FuelTypeID] INT NOT NULL DEFAULT 0,
+    [AccessoryEquipment] NVARCHAR(255) NULL,
+    [PalletCapacity] INT NOT NULL DEFAULT 0,
+    [LastOdometerReading] DATETIME NULL,
+    [OdometerIndicated] INT NOT NULL DEFAULT 0,
+    [OdometerActual] INT NOT NULL DEFAULT 0,
+    [OdometerReadingTypeID] INT NOT NULL DEFAULT 0,
+    [AverageKM] INT NOT NULL DEFAULT 0,
+    [OwningBranchID] INT NOT NULL DEFAULT 0,
+    [OperatingBranchID] INT NOT NULL DEFAULT 0,
+    [FuelCapacity] INT NOT NULL DEFAULT 0,
+    [ChassisNo] NVARCHAR(255) NULL,
+    [BodySizeInternalLength] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BodySizeInternaHeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BodySizeInternaWidth] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CubicCapacity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [WeightCapacity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LitreCapacity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EngineMakeID] INT NOT NULL DEFAULT 0,
+    [EngineNoOnBlock] NVARCHAR(255) NULL,
+    [EngineModelSeries] NVARCHAR(255) NULL,
+    [HorsePower] INT NOT NULL DEFAULT 0,
+    [OpeningIndicatedOdometer] INT NOT NULL DEFAULT 0,
+    [OpeningActualOdometer] INT NOT NULL DEFAULT 0,
+    [PurchaseDate] DATETIME NULL,
+    [PurchasePrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GL_Location] INT NOT NULL DEFAULT 0,
+    [GL_CostCentreID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [RegistrationDueDate] DATETIME NULL,
+    [TankLicenceNo] NVARCHAR(255) NULL,
+    [TankLicenceDueDate] DATETIME NULL,
+    [SaleDate] DATETIME NULL,
+    [SalePrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [InsuranceDueDate] DATETIME NULL,
+    [InsuranceCompanyID] INT NOT NULL DEFAULT 0,
+    [InsuranceValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PolicyNo] NVARCHAR(255) NULL,
+    [OwnerTypeID] INT NOT NULL DEFAULT 0,
+    [OwnerID] INT NOT NULL DEFAULT 0,
+    [OperatingDepotID] INT NOT NULL DEFAULT 0,
+    [LicenseTypeRequiredID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [CommodityID] INT NOT NULL DEFAULT 0,
+    [UserDef1ID] INT NOT NULL DEFAULT 0,
+    [UserDef2ID] INT NOT NULL DEFAULT 0,
+    [UserDef3ID] INT NOT NULL DEFAULT 0,
+    [AverageKMLitre] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SleeperEquiped] INT NOT NULL DEFAULT 0,
+    [FleetGroupID] INT NOT NULL DEFAULT 0,
+    [FleetVehicleNo] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [GPSUnit] NVARCHAR(255) NULL,
+    [GPSSystemID] INT NOT NULL DEFAULT 0,
+    [NHVRAccreditationFlag] INT NOT NULL DEFAULT 0,
+    [LabelNo] NVARCHAR(255) NULL,
+    [CertOfFitnessDate] DATETIME NULL,
+    [MaintenanceFlag] INT NOT NULL DEFAULT 0,
+    [MaintenanceEntryDate] DATETIME NULL,
+    [MaintenanceExitDate] DATETIME NULL,
+    [MassFlag] INT NOT NULL DEFAULT 0,
+    [MassEntryDate] DATETIME NULL,
+    [MassExitDate] DATETIME NULL,
+    [ServiceDueDate] DATETIME NULL,
+    [HydrostaticTestingDueDate] DATETIME NULL,
+    [VentValveTestingDueDate] DATETIME NULL,
+    [ExternalVehicleID] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [Fleet_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [FleetNo] NVARCHAR(255) NULL,
+    [AccessoryEquipment] NVARCHAR(255) NULL,
+    [EngineModelSeries] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_VehicleType] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Tyres] INT NOT NULL DEFAULT 0,
+    [Spares] INT NOT NULL DEFAULT 0,
+    [KGCapacity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CubicCapacity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ContainerCapacity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PreTripQuestionSetID] INT NOT NULL DEFAULT 0,
+    [PrimeMoverFlag] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [AverageDistance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CasualFlag] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [ManifestStartQuSetID] INT NOT NULL DEFAULT 0,
+    [ManifestCompleteQuSetID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_VehicleType_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- Stock on hand: by product and warehouse ([WMS_ProdWH]), and batch ([WMS_ProdWHBatch]), and bin ([WMS_ProdWHBatchBin]).
+CREATE TABLE [WMS_ProdWH] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [ReceiptBinLocationID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [BinMinCapacity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BinStorageType] INT NOT NULL DEFAULT 0,
+    [CommittedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CycleCountCategoryID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateLastMovement] DATETIME NULL,
+    [DateLastStocktake] DATETIME NULL,
+    [FcstAvgDailyUseMFG] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FcstAvgDailyUseSales] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FcstCommittedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FcstOnOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [GradedReservedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [GradedSOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [InTransitQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LeadTime] INT NOT NULL DEFAULT 0,
+    [MFGCommittedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MFGOnOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MaxStockLevel] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MinOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MinStockLevel] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MinStockLevelDays] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OnOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReservedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [StocktakeQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UseDefaultBinOnly] INT NOT NULL DEFAULT 0,
+    [WIPQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ProdWHBatch] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(50) NOT NULL DEFAULT '',
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [CommittedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [InTransitQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OnOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [WIPQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ProdWHBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(50) NOT NULL DEFAULT '',
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastMovement] DATETIME NULL,
+    [LastReceiptDate] DATETIME NULL,
+    [LastStocktake] DATETIME NULL,
+    [ReservedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [InStockTake] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [CRM_Notes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TxnNo] NVARCHAR(50) NULL,
+    [TxnDate] DATETIME NULL,
+    [IsProspect] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [ManagerID] INT NOT NULL DEFAULT 0,
+    [CompletionDate] DATETIME NULL,
+    [RecurrenceFlag] INT NOT NULL DEFAULT 0,
+    [RecurrenceInterval] INT NOT NULL DEFAULT 0,
+    [RecurrenceIntervalID] INT NOT NULL DEFAULT 0,
+    [NextDueDate] DATETIME NULL,
+    [NotesTypeID] INT NOT NULL DEFAULT 0,
+    [PreviousTaskID] INT NOT NULL DEFAULT 0,
+    [ProspectID] INT NOT NULL DEFAULT 0,
+    [Contact] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [DocReferenceType] INT NOT NULL DEFAULT 0,
+    [DocReferenceID] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [CodeID] INT NOT NULL DEFAULT 0,
+    [Detail] NVARCHAR(4000) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [FollowupDate] DATETIME NULL,
+    [CreatedDateTime] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [CreatedByUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedByUserID] INT NOT NULL DEFAULT 0,
+    [AssignedToUserID] INT NOT NULL DEFAULT 0,
+    [ProgressionStatusID] INT NOT NULL DEFAULT 0,
+    [LastReminder] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_Odometer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [InstallDate] DATETIME NULL,
+    [InstallOdomKms] INT NOT NULL DEFAULT 0,
+    [Offset] INT NOT NULL DEFAULT 0,
+    [RetiredDate] DATETIME NULL,
+    [RetireOdomKms] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_OdometerReading] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [ReadDate] DATETIME NULL,
+    [IndicatedOdomKms] INT NOT NULL DEFAULT 0,
+    [ActualOdomKms] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [Confirmed] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A bin's stock by receipt (for first-in first-out), and the stock transactions that took from each receipt.
+CREATE TABLE [WMS_ProdWHBatchBinReceipt] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReceiptDate] DATETIME NULL,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [NegativeReceiptFlag] INT NOT NULL DEFAULT 0,
+    [ReferenceDetailLineID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ProdWHBatchBinReceiptTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProdWHBatchBinReceiptID] INT NOT NULL DEFAULT 0,
+    [StockTransactionID] INT NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ReceiptTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReceiptID] INT NOT NULL DEFAULT 0,
+    [DocumentDate] DATETIME NULL,
+    [TransactionDate] DATETIME NULL,
+    [TransactionQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TransactionType] INT NOT NULL DEFAULT 0
+)
+GO
+-- A product's cost from EffectiveDate on (Pricing.clsProductCost).
+CREATE TABLE [ProductCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EffectiveDate] DATETIME NULL,
+    [CostPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MaterialCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LabourCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OverheadCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExternalProcCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PackagingCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProvisionalFlag] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_Tyre] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TyreNumber] NVARCHAR(255) NULL,
+    [SerialNumber] NVARCHAR(255) NULL,
+    [BatchNumber] NVARCHAR(255) NULL,
+    [BarCode] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [CaseExpectedRetreads] INT NOT NULL DEFAULT 0,
+    [CaseActualRetreads] INT NOT NULL DEFAULT 0,
+    [CaseProposedKms] INT NOT NULL DEFAULT 0,
+    [CaseAccumulatedKms] INT NOT NULL DEFAULT 0,
+    [RetreadProposedKms] INT NOT NULL DEFAULT 0,
+    [RetreadActualKms] INT NOT NULL DEFAULT 0,
+    [CurrentTreadDepth] INT NOT NULL DEFAULT 0,
+    [PurchaseCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PurchaseDate] DATETIME NULL,
+    [CurrentFleetID] INT NOT NULL DEFAULT 0,
+    [CurrentLocationID] INT NOT NULL DEFAULT 0,
+    [CurrentPosition] INT NOT NULL DEFAULT 0,
+    [LastInspectionDate] DATETIME NULL,
+    [InspectionFreqDays] INT NOT NULL DEFAULT 0,
+    [RetireDate] DATETIME NULL,
+    [RetireReasonID] INT NOT NULL DEFAULT 0,
+    [MiscNotesID] INT NOT NULL DEFAULT 0,
+    [Branded] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [EnteredDate] DATETIME NULL,
+    [CurrentMovement] INT NOT NULL DEFAULT 0,
+    [PreviousFleetID] INT NOT NULL DEFAULT 0,
+    [PreviousPosition] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_TyreMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DateIn] DATETIME NULL,
+    [DateOut] DATETIME NULL,
+    [TyreID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [ActualOdomStart] INT NOT NULL DEFAULT 0,
+    [IndicatedOdomStart] INT NOT NULL DEFAULT 0,
+    [TreadDepthStart] INT NOT NULL DEFAULT 0,
+    [ActualOdomLast] INT NOT NULL DEFAULT 0,
+    [IndicatedOdomLast] INT NOT NULL DEFAULT 0,
+    [TreadDepthCurrent] INT NOT NULL DEFAULT 0,
+    [CurrentPosition] INT NOT NULL DEFAULT 0,
+    [Completed] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [Comments] NVARCHAR(255) NULL
+)
+GO
+-- Stock movements: a [StockMovement] (numbered by the AUTO_NUMBER STOCK_MOVEMENT) moves its lines' batches from bin to bin.
+CREATE TABLE [StockMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockMovementNo] NVARCHAR(20) NULL,
+    [StockMovementDate] DATETIME NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [FromWarehouseID] INT NOT NULL DEFAULT 0,
+    [ToWarehouseID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [FromWhsAreaID] INT NOT NULL DEFAULT 0,
+    [FromWorkCentreID] INT NOT NULL DEFAULT 0,
+    [ToWhsAreaID] INT NOT NULL DEFAULT 0,
+    [ToWorkCentreID] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [ReplenishMethodID] INT NOT NULL DEFAULT 0,
+    [ProdReportGroupID] INT NOT NULL DEFAULT 0,
+    [StockMovementType] INT NOT NULL DEFAULT 0,
+    [KitProductID] INT NOT NULL DEFAULT 0,
+    [KitBinLocationID] INT NOT NULL DEFAULT 0,
+    [KitQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ConvertProduct] INT NOT NULL DEFAULT 0,
+    [MfgDate] DATETIME NULL,
+    [SellPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ActualMovementDate] DATETIME NULL
+)
+GO
+CREATE TABLE [StockMovementLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockMovementID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TransferQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ToProductID] INT NOT NULL DEFAULT 0,
+    [ProductCost] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockMovementBatchDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockMovementLineID] INT NOT NULL DEFAULT 0,
+    [StockMovementID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(50) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [MfgDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [TransferQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FromProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [ToBinLocationID] INT NOT NULL DEFAULT 0,
+    [NewGradeID] INT NOT NULL DEFAULT 0,
+    [FromSOHQtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ToSOHQtyPutAway] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyReserved] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [RegradeReasonID] INT NOT NULL DEFAULT 0,
+    [ManualReason] NVARCHAR(255) NULL,
+    [ToProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockMovementPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockMovementID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [FromBinLocationID] INT NOT NULL DEFAULT 0,
+    [ToBinLocationID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Transport (TMS): charge zones (by depot pair or by delivery-zone pair) and area-to-area routes.
+CREATE TABLE [ChargeZone] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [FromDepotID] INT NOT NULL DEFAULT 0,
+    [ToDepotID] INT NOT NULL DEFAULT 0,
+    [FromDeliveryZoneID] INT NOT NULL DEFAULT 0,
+    [ToDeliveryZoneID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [TransitDays] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ChargeZone_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [AreaToArea] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderAreaID] INT NOT NULL DEFAULT 0,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [ReciprocalFlag] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [NumberKMs] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumberHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_DriverDocument] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FileName] NVARCHAR(255) NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [DisplayFileName] NVARCHAR(255) NULL,
+    [WhenAdded] DATETIME NULL,
+    [AddedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_GPSDriver] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [GPSDriverID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Manufacturing formulas (clsFormula): the header, its lines, costs, wastage, linked products and history.
+CREATE TABLE [FML_Formula] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Version] INT NOT NULL DEFAULT 0,
+    [DefaultEntry] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [AdvisoryMessage] NVARCHAR(MAX) NULL,
+    [SpecificGravity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [BaseQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TheoreticalLoss] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [IsPrototypeFlag] INT NOT NULL DEFAULT 0,
+    [ReProcessingFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_FormulaLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormulaID] INT NOT NULL,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [TopLevel] INT NOT NULL DEFAULT 0,
+    [SortingPosition] INT NOT NULL DEFAULT 0,
+    [MixHeading] INT NOT NULL DEFAULT 0,
+    [MixName] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [Level] INT NOT NULL DEFAULT 0,
+    [OtherFormulaID] INT NOT NULL DEFAULT 0,
+    [IsPackaging] INT NOT NULL DEFAULT 0,
+    [IsPrePack] INT NOT NULL DEFAULT 0,
+    [ParentProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_FormulaCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormulaID] INT NOT NULL,
+    [CostID] INT NOT NULL DEFAULT 0,
+    [CostValue] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ParentProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_Wastage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormulaID] INT NOT NULL,
+    [FormulaLineID] INT NOT NULL DEFAULT 0,
+    [FinishedProductID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Wastage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TargetAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DeclaredAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TargetUOMID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_FormulaProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL,
+    [FormulaID] INT NOT NULL,
+    [IsDefault] INT NOT NULL DEFAULT 0,
+    [Wastage] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_FormulaHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LogWhen] DATETIME NULL,
+    [Action] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [FormulaID] INT NOT NULL
+)
+GO
+-- Bills of materials (clsBOM): the header per product and version, and its process (component) rows.
+CREATE TABLE [MFG_BOM] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(100) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Version] INT NOT NULL DEFAULT 0,
+    [DefaultEntry] INT NOT NULL DEFAULT 0,
+    [Drawing] NVARCHAR(255) NULL,
+    [DrawingReference] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [YearText] NVARCHAR(50) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [MFG_BOMProcess] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BOMID] INT NOT NULL,
+    [OtherBOMID] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [TopLevel] INT NOT NULL DEFAULT 0,
+    [SortingPosition] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [Level] INT NOT NULL DEFAULT 0,
+    [DebitAssemblyOnly] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [DrawingReference] NVARCHAR(255) NULL,
+    [UnitLength] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitWidth] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ApplyProductGrainOrientation] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase orders (clsPurchaseOrder): the header of each order; its number comes from the AUTO_NUMBER
+-- parameter PURCHASE_ORDER once the order is in.
+CREATE TABLE [PurchaseOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [SupplierManFlag] INT NOT NULL DEFAULT 0,
+    [SupplierName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SupplierAddressID] INT NOT NULL DEFAULT 0,
+    [SupplierSenderReceiverID] INT NOT NULL DEFAULT 0,
+    [SupplierContact] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SupplierTelephone] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SupplierFax] NVARCHAR(255) NOT NULL DEFAULT '',
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ReceiverManFlag] INT NOT NULL DEFAULT 0,
+    [ReceiverName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverContact] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ReceiverTelephone] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [DateWanted] DATETIME NULL,
+    [AllowEarlyFlag] INT NOT NULL DEFAULT 0,
+    [AllowBackorderFlag] INT NOT NULL DEFAULT 0,
+    [ShipVia] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderTypeID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [BuyExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BuyExchangeRateOrig] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OrigCurrencyID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [ETADate] DATETIME NULL,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderNotes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DeliveryDocketNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ReceiptDate] DATETIME NULL,
+    [ReceiptedByID] INT NOT NULL DEFAULT 0,
+    [ReceiptNotes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [OverseasOrder] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [MaxNumberUsed] INT NOT NULL DEFAULT 0,
+    [ExtMovementFlag] INT NOT NULL DEFAULT 0,
+    [AuthorisedByID] INT NOT NULL DEFAULT 0,
+    [ExportedDate] DATETIME NULL,
+    [CostsNotUpdated] INT NOT NULL DEFAULT 0,
+    [IncotermID] INT NOT NULL DEFAULT 0,
+    [CostPort] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PaymentTermsID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [IsRecalcExchangeRate] INT NOT NULL DEFAULT 0,
+    [ExpectedCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AllowReceiptByCarton] INT NOT NULL DEFAULT 0,
+    [TotalCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ActualReceiptDate] DATETIME NULL
+)
+GO
+-- Stock orders (clsStockOrder): stock a principal sends into a warehouse, each order header assigned to
+-- the user who receipts it (AssignedToID).
+CREATE TABLE [StockOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderNo] NVARCHAR(255) NULL,
+    [BackOrderNo] NVARCHAR(255) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [PrincipalManFlag] INT NOT NULL DEFAULT 0,
+    [PrincipalSenderID] INT NOT NULL DEFAULT 0,
+    [PrincipalName] NVARCHAR(255) NULL,
+    [PrincipalAddressID] INT NOT NULL DEFAULT 0,
+    [PrincipalContact] NVARCHAR(255) NULL,
+    [PrincipalTelephone] NVARCHAR(255) NULL,
+    [PrincipalFax] NVARCHAR(255) NULL,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [SupplierManFlag] INT NOT NULL DEFAULT 0,
+    [SupplierName] NVARCHAR(255) NULL,
+    [SupplierAddressID] INT NOT NULL DEFAULT 0,
+    [SupplierContact] NVARCHAR(255) NULL,
+    [SupplierTelephone] NVARCHAR(255) NULL,
+    [SupplierFax] NVARCHAR(255) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ReceiverManFlag] INT NOT NULL DEFAULT 0,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverContact] NVARCHAR(255) NULL,
+    [ReceiverTelephone] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [DateWanted] DATETIME NULL,
+    [AllowEarlyFlag] INT NOT NULL DEFAULT 0,
+    [AllowPartialFlag] INT NOT NULL DEFAULT 0,
+    [ShipVia] NVARCHAR(255) NULL,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [OrderTypeID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [BuyExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SellExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [ETADate] DATETIME NULL,
+    [Instructions] NVARCHAR(255) NULL,
+    [OrderNotes] NVARCHAR(255) NULL,
+    [DeliveryDocketNo] NVARCHAR(255) NULL,
+    [ReceiptDate] DATETIME NULL,
+    [ReceiptedByID] INT NOT NULL DEFAULT 0,
+    [ReceiptNotes] NVARCHAR(255) NULL,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [OverseasOrder] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [ImportedFlag] INT NOT NULL DEFAULT 0,
+    [SupplierInvoiceNo] NVARCHAR(255) NULL,
+    [JobReference] NVARCHAR(255) NULL,
+    [RequiresPickup] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NULL,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [AllItemsScanned] INT NOT NULL DEFAULT 0,
+    [CustomerDocRef] NVARCHAR(255) NULL,
+    [IsStockReturn] INT NOT NULL DEFAULT 0,
+    [ReleaseForReceipt] INT NOT NULL DEFAULT 0,
+    [PickupNotificationSent] INT NOT NULL DEFAULT 0,
+    [ExternalOrderType] NVARCHAR(255) NULL,
+    [EDIResponsePrincipalWH] NVARCHAR(255) NULL,
+    [PickupDate] DATETIME NULL,
+    [ExternalInvoiceStatus] NVARCHAR(255) NULL
 )
 GO

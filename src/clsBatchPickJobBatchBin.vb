@@ -241,7 +241,7 @@ Public Class clsBatchPickJobBatchBin
 			' Only in the status GetID returns for BATCH_PICK_JOB_STATUS with 1 is the line's
 			' SOHQuantity reported as PrevReservedQty. In every other status it is 0, so nothing
 			' is added back to AvailQty.
-			If lStatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", 1, ManageParameters.ReturnTypes.ID, False) Then
+			If lStatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False) Then
 				sSQL = sSQL & ", [FML_BatchPickJobBatchBin].[SOHQuantity] AS PrevReservedQty "
 			Else
 				sSQL = sSQL & ", CAST(0 AS Decimal(18,6)) AS PrevReservedQty "

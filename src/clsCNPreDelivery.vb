@@ -400,7 +400,7 @@ Public Class clsCNPreDelivery
             End If
 
             ' The confirmation result is read from the parameter table, not fixed here.
-            typCNPreDelivery.ConfirmationResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 10, ManageParameters.ReturnTypes.ID, False)
+            typCNPreDelivery.ConfirmationResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 10, ManageParameters.ReturnTypes.NumField1, False)
             typCNPreDelivery.SenderReceiverID = lSenderReceiverID
             typCNPreDelivery.CNPreDeliveryLines = New List(Of cls_TMS_CNPreDeliveryLine)
             For Each lValue As Long In lstConsignmentID
@@ -500,7 +500,7 @@ Public Class clsCNPreDelivery
             Dim typPredeliverySMSTmplt As cls_SMSTemplate
             If bInfoMessagesOnly = False Then eMLMsgType = MsgBoxStyle.Exclamation
             ' The SMS template is found through a parameter lookup, then matched on TemplateForID.
-            Dim lTemplate_ID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 34, ManageParameters.ReturnTypes.ID, False)
+            Dim lTemplate_ID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 34, ManageParameters.ReturnTypes.NumField1, False)
             typPredeliverySMSTmplt = clsSMSTemplate.GetSMSTemplate("WHERE TemplateForID = " & lTemplate_ID, typConnection)
 
             ' GetSMSTemplate returns an object with ID 0 when no template matches, so this test

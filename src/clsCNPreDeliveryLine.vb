@@ -62,14 +62,14 @@ Public Class clsCNPreDeliveryLine
                 ' line's confirmed date and clears any earlier rejection. A result matching
                 ' neither entry 1 nor entry 9 inserts the line and leaves the consignment
                 ' unchanged.
-                If typCNPreDelivery.ConfirmationResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 1, ManageParameters.ReturnTypes.ID, False) Then
+                If typCNPreDelivery.ConfirmationResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 1, ManageParameters.ReturnTypes.NumField1, False) Then
                     sSql &= "UPDATE TMS_Consignment SET PreDeliveryCompleted = 1, PreDeliveryBookinDate = " & typConnection.dbcConnector.Date2SQL(typCNPreDeliveryLine.ConfirmedDeliveryDate)
                     sSql &= ", PreDeliveryRejected = 0 "
                     sSql &= " WHERE ID = " & CStr(typCNPreDeliveryLine.ConsignmentID)
                 End If
                 ' Result entry 9 marks the consignment rejected and not completed, and leaves its
                 ' booking date as it was.
-                If typCNPreDelivery.ConfirmationResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 9, ManageParameters.ReturnTypes.ID, False) Then
+                If typCNPreDelivery.ConfirmationResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 9, ManageParameters.ReturnTypes.NumField1, False) Then
                     sSql &= "UPDATE TMS_Consignment SET PreDeliveryCompleted = 0, PreDeliveryRejected = 1 WHERE ID = " & CStr(typCNPreDeliveryLine.ConsignmentID)
                 End If
                 blnResult = typConnection.dbcConnector.ExecTransaction(sSql)

@@ -60,11 +60,11 @@ Partial Public Class clsConsignment
                 bOnlyUpdateActualPOD = True
             End If
 
-            lOperID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CType(eOperStatus, Int32), ReturnTypes.ID, False)
+            lOperID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CType(eOperStatus, Int32), ReturnTypes.NumField1, False)
             ' 99 is the "not supplied" default; lFinID then stays 0 and FinancialStatusID is
             ' left out of the UPDATE.
             If eFinStatus < 99 Then
-                lFinID = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", CType(eFinStatus, Int32), ReturnTypes.ID, False)
+                lFinID = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", CType(eFinStatus, Int32), ReturnTypes.NumField1, False)
             End If
             ' Returning here happens before any transaction is opened, so nothing needs
             ' rolling back.
@@ -195,7 +195,7 @@ Partial Public Class clsConsignment
                                 ' This also marks as delivered every customer order reached
                                 ' through this consignment's item lines, not only the order in
                                 ' the header's CustomerOrderID.
-                                strSQL &= " UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Delivered, ReturnTypes.ID, False) & vbNewLine
+                                strSQL &= " UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Delivered, ReturnTypes.NumField1, False) & vbNewLine
                                 strSQL &= " FROM TMS_ConsignmentLine " & vbNewLine
                                 strSQL &= " INNER JOIN TMS_CNItemLine ON TMS_CNItemLine.ConsignmentLineID = TMS_ConsignmentLine.ID " & vbNewLine
                                 strSQL &= " INNER JOIN CustomerOrderLine ON CustomerOrderLine.ID = TMS_CNItemLine.CustomerOrderLineID " & vbNewLine
@@ -265,9 +265,9 @@ Partial Public Class clsConsignment
                                     ' A cancel puts the pickup request back to NoneSet, and a
                                     ' delivery moves it to InCustomerStore.
                                     Case eConsignOperStatus.Cancelled
-                                        strSQL = "UPDATE TMS_CNPickupRequest SET PhysicalStatusID = " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CType(eConsignOperStatus.NoneSet, Int32), ReturnTypes.ID, False)
+                                        strSQL = "UPDATE TMS_CNPickupRequest SET PhysicalStatusID = " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CType(eConsignOperStatus.NoneSet, Int32), ReturnTypes.NumField1, False)
                                     Case eConsignOperStatus.Delivered
-                                        strSQL = "UPDATE TMS_CNPickupRequest SET PhysicalStatusID = " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CType(eConsignOperStatus.InCustomerStore, Int32), ReturnTypes.ID, False)
+                                        strSQL = "UPDATE TMS_CNPickupRequest SET PhysicalStatusID = " & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CType(eConsignOperStatus.InCustomerStore, Int32), ReturnTypes.NumField1, False)
                                 End Select
                                 ' Val on the string form turns a null ReturnRequestID into 0,
                                 ' so the test above also covers missing values.

@@ -675,7 +675,7 @@ Partial Public Class clsConsignment
                                             lTransportModeID As Long,
                                             typConnection As clsConnectionVars) As Boolean
         Try
-            Dim lJaggaerReference As Long = typConsignment.Job_Reference
+            Dim lJaggaerReference As Long = Val(typConsignment.Job_Reference)
             Dim typM3Mapper As ManageParameters.cls_Param = GetParamList_Condition(typConnection, "JOB_REFERENCE_MAPPING",
                                "NumField1 = " & typConsignment.DebtorID _
                                 ).Where(Function(a) a.Code = lJaggaerReference).FirstOrDefault

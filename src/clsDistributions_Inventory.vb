@@ -1098,7 +1098,7 @@ Public Class clsDistributions_Inventory
                 .JournalDate = Now
                 .GL_PeriodID = lGLPeriodID
                 .JournalDescription = clsParamVar.GetValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.ID, iDocumentType, ManageParameters.ReturnTypes.Description, False, False)
-                .ReviewProcessStatusID = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+                .ReviewProcessStatusID = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
             End With
             Return True
         Catch ex As Exception

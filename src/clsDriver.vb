@@ -1027,7 +1027,7 @@ Public Class clsDriver
 
             ' Converts the status value into the ID of the matching DRIVER_STATUS parameter row.
             ' The ID, not eStatus, is what gets stored in [StatusID].
-            lStatusID = clsParamVar.GetID(typConnection, "DRIVER_STATUS", eStatus, ManageParameters.ReturnTypes.ID, False)
+            lStatusID = clsParamVar.GetID(typConnection, "DRIVER_STATUS", eStatus, ManageParameters.ReturnTypes.NumField1, False)
 
             ' Only builds the statement; it is not executed here. The trailing "; " and line break
             ' let callers append several such statements into one batch.

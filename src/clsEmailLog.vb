@@ -1180,7 +1180,7 @@ Public Class clsEmailLog
             If IsClientPref_ConsignmentInTransitAlert() = True Then
                 Try
                     ' The status ID is fetched once, before the loop, not once per detail.
-                    Dim lManifestStatusInTransitID As Long = clsParamVar.GetID(_typConnection, "MANIFEST_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+                    Dim lManifestStatusInTransitID As Long = clsParamVar.GetID(_typConnection, "MANIFEST_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
 
                     ' Only details with that status and a Delivery manifest line get an alert.
                     ' Each goes through the single-consignment overload, which checks for a
@@ -1346,7 +1346,7 @@ Public Class clsEmailLog
 
             If IsClientPref_ConsignmentPickupInTransitAlert() = True Then
                 Try
-                    Dim lManifestStatusInTransitID As Long = clsParamVar.GetID(_typConnection, "MANIFEST_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+                    Dim lManifestStatusInTransitID As Long = clsParamVar.GetID(_typConnection, "MANIFEST_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
 
                     For Each typDetail As cls_ConsignmentDetails In lstConsignmentDetails
                         ' Only details with the in-transit status and a Pickup manifest line

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Reads the EMAILLOG_RUN_TYPE parameter row whose NumField1 equals the enum value.
+''' Reads field eField of the EMAILLOG_RUN_TYPE parameter row whose NumField1 equals the enum value.
 ''' </summary>
 Public Class clsEmailLogRunTypeVar
   Public Shared Function GetValue(ByVal eType As EnumEmailLogRunType,
@@ -7,7 +7,7 @@ Public Class clsEmailLogRunTypeVar
                                   Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.NumField1) As String
 
     ' Val on the enum gives its number, so the filter reads for example "NumField1 = 2".
-    Return clsParamVar.GetValue(typConnection, "EMAILLOG_RUN_TYPE", "NumField1 = " & Val(eType), ManageParameters.ReturnTypes.NumField1)
+    Return clsParamVar.GetValue(typConnection, "EMAILLOG_RUN_TYPE", "NumField1 = " & Val(eType), eField)
   End Function
 End Class
 

@@ -1,13 +1,13 @@
 ''' <summary>
-''' Matches the parameter row by NumField1 equal to the enum value and returns that row's NumField1
-''' as a string.
+''' Matches the parameter row by NumField1 equal to the enum value and returns that row's field
+''' eField as a string.
 ''' </summary>
 Public Class clsEmailLogHeaderStatusVar
   Public Shared Function GetValue(ByVal eStatus As EnumEmailLogStatus,
                                   ByVal typConnection As clsConnectionVars,
                                   Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.NumField1) As String
 
-    Return clsParamVar.GetValue(typConnection, "EMAILLOG_STATUS", "NumField1 = " & Val(eStatus), ManageParameters.ReturnTypes.NumField1)
+    Return clsParamVar.GetValue(typConnection, "EMAILLOG_STATUS", "NumField1 = " & Val(eStatus), eField)
   End Function
 End Class
 
@@ -18,6 +18,6 @@ Public Class clsEmailLogLineStatusVar
 
     ' Callers assign this string to Long status fields, so the stored parameter value must be
     ' numeric.
-    Return clsParamVar.GetValue(typConnection, "EMAILLOGDETAIL_STATUS", "NumField1 = " & Val(eStatus), ManageParameters.ReturnTypes.NumField1)
+    Return clsParamVar.GetValue(typConnection, "EMAILLOGDETAIL_STATUS", "NumField1 = " & Val(eStatus), eField)
   End Function
 End Class

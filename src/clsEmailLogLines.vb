@@ -743,7 +743,7 @@ Public Class clsEmailLogLines : Implements IDisposable
             Dim sCondition As String = ""
             ' The status ID is looked up through the parameter table, and Val gives 0 if the
             ' lookup is not numeric.
-            sCondition = " WHERE StatusID = " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", eStatus, ManageParameters.ReturnTypes.ID, True)) & vbNewLine
+            sCondition = " WHERE StatusID = " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", eStatus, ManageParameters.ReturnTypes.NumField1, True)) & vbNewLine
             ' Lines come back in ID order.
             sCondition &= " ORDER BY ID " & vbNewLine
             strSQL = GetSQL_EmailLogLines(typConnection, sCondition)
@@ -772,10 +772,10 @@ Public Class clsEmailLogLines : Implements IDisposable
             ' 3, and such a line with no address rows still counts 1.
             strSQL &= " LEFT JOIN EmailLogLineAddress ON EmailLogLineAddress.EmailLogLineID = EmailLogLines.ID AND EmailLogLines.SendAsOneEmail = 0 "
             strSQL &= " WHERE EmailLogLines.StatusID IN "
-            strSQL &= " ( " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.ID, False))
-            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Send_Successful, ManageParameters.ReturnTypes.ID, False))
-            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Scheduled, ManageParameters.ReturnTypes.ID, False))
-            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Send_Fail, ManageParameters.ReturnTypes.ID, False))
+            strSQL &= " ( " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.NumField1, False))
+            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Send_Successful, ManageParameters.ReturnTypes.NumField1, False))
+            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Scheduled, ManageParameters.ReturnTypes.NumField1, False))
+            strSQL &= " , " & Val(clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Send_Fail, ManageParameters.ReturnTypes.NumField1, False))
             strSQL &= " ) "
             ' LastUpdated is compared with a time taken from the client clock. The insert and
             ' update statements in this class set LastUpdated with the server's getdate().

@@ -156,7 +156,7 @@ Public Class clsEmail_DataWizard
                     If typEmailAddress.EmailAddress.Trim = "" Then
                         typConnection.chlHandler.MLMsg_Handler("EmailTemplate_39", typReport.ID, {typEmailAddress.EmailAddress})
                     Else
-                        .AddNewAddress(typEmailAddress.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.ID, False))
+                        .AddNewAddress(typEmailAddress.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False))
                     End If
                 Next
             End With
@@ -202,7 +202,7 @@ Public Class clsEmail_DataWizard
                     If typEmailAddress.EmailAddress.Trim = "" Then
                         typConnection.chlHandler.MLMsg_Handler("EmailTemplate_39", typForm.ID, {typEmailAddress.EmailAddress})
                     Else
-                        .AddNewAddress(typEmailAddress.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.ID, False))
+                        .AddNewAddress(typEmailAddress.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False))
                     End If
                 Next
             End With

@@ -93,7 +93,7 @@ Public Class clsEmail_Generic
       lstEmailLogLines.Add(typEmailLogLine)
       For Each typReceiver In typEmailReceivers
         ' Blank addresses are skipped without reporting anything.
-        If typReceiver.EmailAddress.Trim <> "" Then typEmailLogLine.AddNewAddress(typReceiver.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ReturnTypes.ID, False))
+        If typReceiver.EmailAddress.Trim <> "" Then typEmailLogLine.AddNewAddress(typReceiver.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ReturnTypes.NumField1, False))
       Next
     Catch ex As Exception
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)

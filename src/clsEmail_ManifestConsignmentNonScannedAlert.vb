@@ -83,7 +83,7 @@ Public Class clsEmail_ManifestConsignmentNonScannedAlert
           typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_46", typManifest.ManifestNumber)), MsgBoxStyle.Critical)
           Continue For
         End If
-        typEmailLogLine.AddNewAddress(typReceiver.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ReturnTypes.ID, False))
+        typEmailLogLine.AddNewAddress(typReceiver.EmailAddress, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ReturnTypes.NumField1, False))
       Next typReceiver
 
     Catch ex As Exception

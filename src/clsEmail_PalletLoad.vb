@@ -44,7 +44,7 @@ Public Class clsEmail_PalletLoad
                         ' not throw, so the loop goes on with the remaining recipients.
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_31", {CStr(typPalletLoad.ID), sEmail})), MsgBoxStyle.Critical)
                     Else
-                        .AddNewAddress(sEmail, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.ID, False))
+                        .AddNewAddress(sEmail, clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False))
                     End If
                 Next
             End With

@@ -321,7 +321,7 @@ Public Class clsIssuesEmail
             Dim typEmailingType As cls_Param = Nothing
 
             'Which Email Server Should Be Used
-            lEmailingTypeID = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.ID, False)
+            lEmailingTypeID = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.NumField1, False)
             ' EMAILING_TYPE selects which EMAIL_SETUP row is used.
             typEmailingType = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lEmailingTypeID)
 
@@ -448,7 +448,7 @@ Public Class clsIssuesEmail
             If lstEmailsToSend.Count < 1 Then Exit Try
 
             typUser = ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID)
-            lEmailingTypeID = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.ID, False)
+            lEmailingTypeID = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.NumField1, False)
             'Which Email Server Should Be Used
             sEmailServer = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lEmailingTypeID).TextField1
 
@@ -501,7 +501,7 @@ Public Class clsIssuesEmail
             Dim sEmailReceiver_Default As String = ""
             ' Same EMAILING_TYPE and EMAIL_SETUP lookup as the task emails, so both offer the same
             ' default addresses.
-            Dim lEmailingTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.ID, False)
+            Dim lEmailingTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.NumField1, False)
 
             'Default receiver email address
             sEmailReceiver_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lEmailingTypeID).TextField2
@@ -530,7 +530,7 @@ Public Class clsIssuesEmail
         ShouldSendFromDefaultEmailAddress = ""
         Try
             Dim sEmailSender_Default As String = ""
-            Dim lEmailingTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.ID, False)
+            Dim lEmailingTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.NumField1, False)
 
             'Default sender email address
             sEmailSender_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lEmailingTypeID).Description

@@ -581,7 +581,7 @@ Public Class clsJournalPosting
             If bIsReverse Then
                 ' Reversal puts the journal back to Open. Posting moves Correcting to
                 ' CorrectingPosted and any other status to Posted.
-                lReviewProcessStatusID = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Entered, ManageParameters.ReturnTypes.ID)
+                lReviewProcessStatusID = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Entered, ManageParameters.ReturnTypes.NumField1)
             Else
                 If typJournal.ReviewProcessStatusID = _lStatusID_Correcting Then
                     lReviewProcessStatusID = _lStatusID_CorrectingPosted

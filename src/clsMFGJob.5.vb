@@ -32,13 +32,13 @@ Partial Public Class clsMFGJob
 		Dim sSqlComma As String = ""
 
 
-		lJobForecastQtyID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ManageParameters.ReturnTypes.ID, False)
+		lJobForecastQtyID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 6, ManageParameters.ReturnTypes.NumField1, False)
 
-		lJobPorcessStageQtyID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 2, ManageParameters.ReturnTypes.ID, False)
-		lJobReadytoStockQtyID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 3, ManageParameters.ReturnTypes.ID, False)
-		lJobCompleteQtyID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 4, ManageParameters.ReturnTypes.ID, False)
+		lJobPorcessStageQtyID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False)
+		lJobReadytoStockQtyID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False)
+		lJobCompleteQtyID = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
 
-		lLineIDs = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+		lLineIDs = clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
 		sSqlComma = ""
 
 		' Only jobs in the statuses with Numfield1 2, 3 and 4 feed the committed and on-order

@@ -795,7 +795,7 @@ Public Class clsMasterBatch
             Dim lChildMasterBatchID As Long
             Dim lTopBatchCardID As Long = -1
             Dim lStatusID As Long
-            lStatusID = clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", -1, ReturnTypes.ID, False)
+            lStatusID = clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", -1, ReturnTypes.NumField1, False)
             strSQL = clsBatchCard.GetSQL_FML_BatchCard(typConnection, "WHERE BC.ParentBatchCardID = " & typParentBatch.ID & " AND BC.StatusID <> " & lStatusID)
             dstChildBatches = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstChildBatches)
@@ -1027,14 +1027,14 @@ Public Class clsMasterBatch
                 ' forecast-proposed stays ForecastProposed. Otherwise it becomes ChildWIP when an
                 ' extra-ID list is being collected, and Entered when it is not.
                 If typBatchCard.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.Code) Then
-                    newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ReturnTypes.ID, False)
+                    newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ReturnTypes.NumField1, False)
                 ElseIf typBatchCard.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.Code) Then
-                    newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.ProposedForecast, ReturnTypes.ID, False)
+                    newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.ProposedForecast, ReturnTypes.NumField1, False)
                 Else
                     If lstExtraMasterBatchIDs IsNot Nothing Then
-                        newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.ChildWIP, ReturnTypes.ID, False)
+                        newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.ChildWIP, ReturnTypes.NumField1, False)
                     Else
-                        newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Entered, ReturnTypes.ID, False)
+                        newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Entered, ReturnTypes.NumField1, False)
                     End If
                 End If
                 ' The new master batch is inserted with no batch lines, so SaveBatches creates no
@@ -1420,7 +1420,7 @@ ExitFrom:
     Public Shared Function GetSQL_UpdateMasterBatchStatus(lMasterBatchID As Long, eStatus As eMasterBatchStatus, typConnection As clsConnectionVars) As String
         Dim strSQL As String = ""
         Try
-            strSQL = " UPDATE FML_MasterBatch SET StatusID = " & clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eStatus, ReturnTypes.ID, False)
+            strSQL = " UPDATE FML_MasterBatch SET StatusID = " & clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eStatus, ReturnTypes.NumField1, False)
             strSQL &= " WHERE ID = " & lMasterBatchID
         Catch ex As Exception
             strSQL = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod.Name & "'"
@@ -1936,7 +1936,7 @@ ExitFrom:
             End If
 
             '#2 Is the master batch already cancelled?
-            If typMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Cancelled, ReturnTypes.ID, False) Then ' The record has recently changed
+            If typMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Cancelled, ReturnTypes.NumField1, False) Then ' The record has recently changed
                 typConnection.chlHandler.MLMsg_Handler("clsMasterBatch_4", MsgBoxStyle.Exclamation) 'Cannot cancel this batch as another user has already amended this record
                 Return False
             End If
@@ -2015,7 +2015,7 @@ ExitFrom:
             Dim strSQL As String = ""
 
             ' Only a master batch in Forecast status can be confirmed.
-            If typMasterBatch.StatusID <> clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ReturnTypes.ID, False) Then ' The record has recently changed
+            If typMasterBatch.StatusID <> clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ReturnTypes.NumField1, False) Then ' The record has recently changed
                 typConnection.chlHandler.MLMsg_Handler("clsMasterBatch_5", MsgBoxStyle.Exclamation) 'Cannot confirm forecast on status other than Forecast
                 Return False
             End If

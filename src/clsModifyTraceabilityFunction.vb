@@ -2323,8 +2323,8 @@ Public Class clsModifyTraceabilityFunction
                 End If
             End With
 
-            sSQL &= " AND CustomerOrder.OperationalStatusID IN (" & clsParamVar.GetID(_typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.ID, False)
-            sSQL &= " , " & clsParamVar.GetID(_typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.ID, False) & ")"
+            sSQL &= " AND CustomerOrder.OperationalStatusID IN (" & clsParamVar.GetID(_typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False)
+            sSQL &= " , " & clsParamVar.GetID(_typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False) & ")"
             sSQL &= " AND CustomerOrder.AssignedToID > 0 "
             ' For serialised products, only picked detail rows block the change.
             If _mtypBatchChangeInfo.Traceability.IsSerialised Then

@@ -542,7 +542,7 @@ Public Class clsPackageNumber
 
             'get the next available by number (order by ascending order) given Prefix and statusid must be 1 (available)
             strSQL = "SELECT TOP 1 * FROM WMS_PackageNumber WHERE "
-            strSQL &= " StatusID = " & clsParamVar.GetID(typConnection, "PACKAGE_NUMBER_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+            strSQL &= " StatusID = " & clsParamVar.GetID(typConnection, "PACKAGE_NUMBER_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
             ' PackageID = 0 limits the search to numbers not yet tied to a package.
             strSQL &= " AND PackageID = 0 "
             ' A package type, when given, replaces the prefix filter, and lPrefixID is then
@@ -586,8 +586,8 @@ Public Class clsPackageNumber
 
             ' Both the available and the reserved status IDs are resolved up front, because the
             ' flagging statement needs both.
-            Dim lStatusAvailableID As Long = clsParamVar.GetID(typConnection, "PACKAGE_NUMBER_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
-            Dim lStatusReservedID As Long = clsParamVar.GetID(typConnection, "PACKAGE_NUMBER_STATUS", 2, ManageParameters.ReturnTypes.ID, False)
+            Dim lStatusAvailableID As Long = clsParamVar.GetID(typConnection, "PACKAGE_NUMBER_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
+            Dim lStatusReservedID As Long = clsParamVar.GetID(typConnection, "PACKAGE_NUMBER_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False)
             Dim lPackNumID As Long = 0
 
             'get the next available by number (order by ascending order) given Prefix and statusid must be 1 (available)

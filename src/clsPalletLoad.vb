@@ -166,7 +166,7 @@ Public Class clsPalletLoad
 
             For lSalesOrderIndex As Integer = 0 To dctPallets.Keys.Count - 1
                 typSalesOrder = clsSalesOrder.GetSalesOrderDetail(dctPallets.Keys(lSalesOrderIndex), typConnection)
-                typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.ID, False)
+                typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.NumField1, False)
                 typSalesOrder.DespatchDate = Today
                 typSalesOrder.DespatchedByID = typConnection.chlHandler.UserID
                 typSalesOrder.ConsignmentReference = typPalletLoad.LoadNo
@@ -438,7 +438,7 @@ Public Class clsPalletLoad
             Dim avOrdersToReverse As New List(Of Long)
 
             typPalletLoad = GetWMS_PalletLoad(lPalletLoadID, typConnection)
-            If typPalletLoad.StatusID <> clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 2, ManageParameters.ReturnTypes.ID, False) Then
+            If typPalletLoad.StatusID <> clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False) Then
                 typConnection.chlHandler.MLMsg_Handler("clsPalletLoad_2", MsgBoxStyle.Exclamation)
                 Return False
             End If
@@ -484,7 +484,7 @@ Public Class clsPalletLoad
 
             'Resets the Pallet Load status
             If bResult Then
-                strSQL = "UPDATE WMS_PalletLoad SET StatusID = " & clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+                strSQL = "UPDATE WMS_PalletLoad SET StatusID = " & clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
                 strSQL &= ", LastUserID = " & typConnection.chlHandler.UserID
                 strSQL &= ", LastUpdated = GetDate() "
                 strSQL &= " WHERE ID = " & lPalletLoadID
@@ -519,7 +519,7 @@ Public Class clsPalletLoad
             strSQL &= "INNER JOIN WMS_PalletLoad ON WMS_PalletLoad.ID = WMS_PalletLoadLine.PalletLoadID "
             strSQL &= " WHERE PackageID = " & lPackageID
             strSQL &= " AND PalletLoadID <> " & lExceptLoadID
-            strSQL &= " AND WMS_PalletLoad.StatusID = " & clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+            strSQL &= " AND WMS_PalletLoad.StatusID = " & clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
 
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
@@ -844,7 +844,7 @@ Public Class clsPalletLoad
             End If
             ' A load in PALLET_LOAD_STATUS 2 cannot be cancelled; ReverseDespatch sets it back to
             ' 1.
-            If typPalletLoad.StatusID = clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 2, ManageParameters.ReturnTypes.ID, False) Then
+            If typPalletLoad.StatusID = clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False) Then
                 typConnection.chlHandler.MLMsg_Handler("clsPalletLoad_6", MsgBoxStyle.Exclamation)
                 Return False
             End If

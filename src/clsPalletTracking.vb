@@ -147,7 +147,7 @@ Public Class clsPalletTracking
             ' The enum value is mapped to the stored ReferenceTypeID through the
             ' PALLET_TRACK_REFERENCE_TYPE parameter. Both the delete and every insert use this
             ' mapped value.
-            Dim lReferenceTypeID As Long = clsParamVar.GetID(typConnection, "PALLET_TRACK_REFERENCE_TYPE", eReferenceType, ManageParameters.ReturnTypes.ID, False)
+            Dim lReferenceTypeID As Long = clsParamVar.GetID(typConnection, "PALLET_TRACK_REFERENCE_TYPE", eReferenceType, ManageParameters.ReturnTypes.NumField1, False)
 
             ' The delete comes first so the list becomes the full set. With an empty list the
             ' document ends with no records, and the result is that of the delete.

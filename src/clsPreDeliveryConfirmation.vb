@@ -303,7 +303,7 @@ Public Class clsPreDeliveryConfirmation
 
             If rwMsg <> "" Then
                 ' got some, check that the manifest is not locked, then advise user
-                If clsRecordLock.CheckLock(clsRecordLock.Populate(clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 7, ManageParameters.ReturnTypes.ID, False), typTMS_PreDeliveryConfirmation.ManifestID, typConnection, ""), False, typConnection, sRecLockUser, "", False, False, 0) <> DBConnector.TrueFalseErrorType.False Then
+                If clsRecordLock.CheckLock(clsRecordLock.Populate(clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 7, ManageParameters.ReturnTypes.NumField1, False), typTMS_PreDeliveryConfirmation.ManifestID, typConnection, ""), False, typConnection, sRecLockUser, "", False, False, 0) <> DBConnector.TrueFalseErrorType.False Then
                     typConnection.chlHandler.MLMsg_Handler("clsPreDeliveryConfirmation_3", MsgBoxStyle.Exclamation, New String() {typTMS_PreDeliveryConfirmation._ManifestNumber, sRecLockUser})
                     Return False
                 End If
@@ -326,9 +326,9 @@ Public Class clsPreDeliveryConfirmation
 
             ' One instance collects tracking data across every removal made in this run.
             typTrackParams = New clsTrackingParams(typConnection) 'To store the data that is being transferred from BackLoad on the Next Delivery.
-            lCnsRecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 1, ManageParameters.ReturnTypes.ID, False)
-            lOrdRecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 33, ManageParameters.ReturnTypes.ID, False)
-            lManRecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 59, ManageParameters.ReturnTypes.ID, False)
+            lCnsRecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 1, ManageParameters.ReturnTypes.NumField1, False)
+            lOrdRecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 33, ManageParameters.ReturnTypes.NumField1, False)
+            lManRecLockType = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 59, ManageParameters.ReturnTypes.NumField1, False)
 
             sRecLockMsg = ""
             sLockedBy = ""
@@ -1040,7 +1040,7 @@ Public Class clsPreDeliveryConfirmation
                 For Each row As DataRowView In rwTMS_PreDeliveryConfirmationLine
                     typPreDeliveryConfirmationLine = New cls_TMS_PreDeliveryConfirmationLine
                     ' New lines start as Unknown, with no date and attempt 1.
-                    typPreDeliveryConfirmationLine.ConfirmResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 0, ManageParameters.ReturnTypes.ID, False)
+                    typPreDeliveryConfirmationLine.ConfirmResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 0, ManageParameters.ReturnTypes.NumField1, False)
                     With typPreDeliveryConfirmationLine
                         .ConfirmedDeliveryDate = Nothing
                         .Notes = row.Item("Notes").ToString
@@ -1067,7 +1067,7 @@ Public Class clsPreDeliveryConfirmation
             If bReturnValue Then
                 'set the result to DetailsSentByEmail
                 For Each typLine As DBStructure.cls_TMS_PreDeliveryConfirmationLine In typTMS_PreDeliveryConfirmation.Lines
-                    typLine.ConfirmResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail, ManageParameters.ReturnTypes.ID, False)
+                    typLine.ConfirmResultID = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail, ManageParameters.ReturnTypes.NumField1, False)
                     typLine.ConfirmedDeliveryDate = Nothing
                     typLine._eResult = clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail
                 Next
@@ -1141,7 +1141,7 @@ Public Class clsPreDeliveryConfirmation
 
             'does sms template exist
             Dim typSMSTemplate As DBStructure.cls_SMSTemplate
-            Dim lTemplateForID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.PreDeliveryConfirmation, ManageParameters.ReturnTypes.ID, False)
+            Dim lTemplateForID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.PreDeliveryConfirmation, ManageParameters.ReturnTypes.NumField1, False)
             typSMSTemplate = clsSMSTemplate.GetSMSTemplate("WHERE TemplateForID = " & lTemplateForID, typConnection)
 
             If typSMSTemplate.ID = 0 Then
@@ -1182,7 +1182,7 @@ Public Class clsPreDeliveryConfirmation
             Dim typConfirm As DBStructure.cls_TMS_PreDeliveryConfirmation
             sCondition = ""
             sCondition &= " INNER JOIN TMS_PreDeliveryConfirmationLine PLINE ON PLINE.PreDeliveryConfirmationID = TMS_PreDeliveryConfirmation.ID " & vbNewLine
-            sCondition &= "       AND PLINE.ConfirmResultID = " & clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", clsPreDeliveryConfirmation.enumResult.DateConfirmed, ManageParameters.ReturnTypes.ID, False) & vbNewLine
+            sCondition &= "       AND PLINE.ConfirmResultID = " & clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", clsPreDeliveryConfirmation.enumResult.DateConfirmed, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
             sCondition &= " WHERE ManifestID = " & typTMS_PreDeliveryConfirmation.ManifestID & vbNewLine
             sCondition &= " AND SenderReceiverID = " & typTMS_PreDeliveryConfirmation.SenderReceiverID & vbNewLine
 

@@ -74,9 +74,9 @@ Public Class clsPrintManifestBulkSlip
             ' just clears it.
             sSQL = sSQL & " UPDATE CustomerOrder SET BulkPickSlipID = 0 WHERE BulkPickSlipID = " & lBulkSlipID
             sSQL += " AND CustomerOrder.OperationalStatusID IN("
-            sSQL &= clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.ID, False)
-            sSQL += ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 5, ManageParameters.ReturnTypes.ID, False)
-            sSQL += ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.ID, False)
+            sSQL &= clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False)
+            sSQL += ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 5, ManageParameters.ReturnTypes.NumField1, False)
+            sSQL += ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
             sSQL += ")" & vbNewLine
 
             If lstOrders.Count > 0 Then
@@ -92,9 +92,9 @@ Public Class clsPrintManifestBulkSlip
                 sSQL += ")"
 
                 sSQL += " AND CustomerOrder.OperationalStatusID IN("
-                sSQL &= clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.ID, False)
-                sSQL += ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 5, ManageParameters.ReturnTypes.ID, False)
-                sSQL += ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.ID, False)
+                sSQL &= clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False)
+                sSQL += ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 5, ManageParameters.ReturnTypes.NumField1, False)
+                sSQL += ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
                 sSQL += ")"
             End If
 

@@ -2690,10 +2690,10 @@ Public Class clsProduct
 
             ' Batch cards in locked, closed or cancelled status are left out; their three status
             ' IDs are joined into one IN list.
-            sClosed_Status = clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", clsStandardVar.STATUS_LOCKED, ManageParameters.ReturnTypes.ID, False)
+            sClosed_Status = clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", clsStandardVar.STATUS_LOCKED, ManageParameters.ReturnTypes.NumField1, False)
             sClosed_Status = sClosed_Status & ","
-            sClosed_Status = sClosed_Status & clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", clsStandardVar.STATUS_CLOSED, ManageParameters.ReturnTypes.ID, False)
-            sClosed_Status = sClosed_Status & ", " & clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", clsStandardVar.STATUS_CANCELLED, ManageParameters.ReturnTypes.ID, False)
+            sClosed_Status = sClosed_Status & clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", clsStandardVar.STATUS_CLOSED, ManageParameters.ReturnTypes.NumField1, False)
+            sClosed_Status = sClosed_Status & ", " & clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", clsStandardVar.STATUS_CANCELLED, ManageParameters.ReturnTypes.NumField1, False)
 
 
             sSQL = "SELECT ID, BatchNumber FROM [FML_BatchCard] WHERE [StatusID] NOT IN (" & sClosed_Status & ")"

@@ -144,7 +144,7 @@ Partial Public Class clsPurchaseOrder
             If _typPODefaults Is Nothing Then _typPODefaults = New clsDefaultValueVar(typConnection, "PURCHASE_ORDER")
 
             'Is there maybe any other task type there for the other order types to NOT update the supplier products?
-            bIsBackOrder = typPurchaseOrder.OrderTypeID = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", 3, ManageParameters.ReturnTypes.ID, False)
+            bIsBackOrder = typPurchaseOrder.OrderTypeID = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", 3, ManageParameters.ReturnTypes.NumField1, False)
 
             'DoNotUpdateSupplierPrice
             If Val(_typPODefaults.GetValue("DO_NOT_UPDATE_SUPPLIER_PRODUCT", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then bDoNotUpdateSupplierProducts = True

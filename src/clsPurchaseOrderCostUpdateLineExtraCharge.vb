@@ -69,7 +69,7 @@ Public Class clsPurchaseOrderCostUpdateLineExtraCharge
             sSQL &= " INNER JOIN PurchaseOrderCostUpdate ON PurchaseOrderCostUpdate.ID = PurchaseOrderCostUpdateLineExtraCharge.PurchaseOrderCostUpdateID"
             sSQL &= " WHERE PurchaseOrderCostUpdateLineExtraCharge.PurchaseOrderID = " & lPurchaseOrderID
             sSQL &= " AND PurchaseOrderCostUpdateLineExtraCharge.PurchaseOrderCostUpdateID <> " & lExceptID
-            sSQL &= " AND PurchaseOrderCostUpdate.StatusID <> " & clsParamVar.GetID(typConnection, "PURCHASE_COST_UPDATE_STATUS", 3, ManageParameters.ReturnTypes.ID, False)
+            sSQL &= " AND PurchaseOrderCostUpdate.StatusID <> " & clsParamVar.GetID(typConnection, "PURCHASE_COST_UPDATE_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False)
             Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.Error
@@ -102,7 +102,7 @@ Public Class clsPurchaseOrderCostUpdateLineExtraCharge
             ' lstPurchaseOrders must hold at least one ID, because an empty list gives "IN ()".
             sSQL &= " WHERE PurchaseOrderCostUpdateLineExtraCharge.PurchaseOrderID IN (" & String.Join(",", lstPurchaseOrders) & ") "
             sSQL &= " AND PurchaseOrderCostUpdateLineExtraCharge.PurchaseOrderCostUpdateID <> " & lExceptID
-            sSQL &= " AND PurchaseOrderCostUpdate.StatusID <> " & clsParamVar.GetID(typConnection, "PURCHASE_COST_UPDATE_STATUS", 3, ManageParameters.ReturnTypes.ID, False)
+            sSQL &= " AND PurchaseOrderCostUpdate.StatusID <> " & clsParamVar.GetID(typConnection, "PURCHASE_COST_UPDATE_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False)
             Dim dtsOrders As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsOrders)
                 Case TrueFalseErrorType.Error

@@ -138,11 +138,11 @@ Public Class clsSMSLog
     Public Shared Function CreateSMSLog(eExportType As EnumEmailAndExportType, lReferenceID As Long, typConnection As clsConnectionVars, Optional lReferenceID_2 As Long = 0, Optional bUseTransaction As Boolean = False) As Boolean
         Try
             Dim typSMSLog As New cls_SMSLog
-            Dim lExportTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eExportType, ManageParameters.ReturnTypes.ID, False)
+            Dim lExportTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eExportType, ManageParameters.ReturnTypes.NumField1, False)
             typSMSLog.DocumentTypeID = lExportTypeID
             typSMSLog.DocumentID = lReferenceID
             ' A new entry starts with the EMAILLOG_STATUS parameter resolved for 1.
-            typSMSLog.StatusID = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+            typSMSLog.StatusID = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
             typSMSLog.LastUpdated = Now()
             typSMSLog.CreateByID = typConnection.chlHandler.UserID
             typSMSLog.CreateDate = Now()
@@ -306,7 +306,7 @@ Public Class clsSMSLog
             sSQL += "       INSERT INTO SMSLog(DocumentTypeID, DocumentID, DocumentNo, StatusID, LastUpdated, LastUserID, CreateByID, CreateDate)" & vbNewLine
             ' The status ID and user ID are resolved on the client when the SQL is built, not when
             ' it runs.
-            sSQL += "       SELECT P_ExportType.ID, EmailLogLines.RefID, EmailLogLines.RefNo, " & clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", 1, ManageParameters.ReturnTypes.ID, False)
+            sSQL += "       SELECT P_ExportType.ID, EmailLogLines.RefID, EmailLogLines.RefNo, " & clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
             sSQL += ", GetDate(), " & typConnection.chlHandler.UserID & ", " & typConnection.chlHandler.UserID & ", GetDate() " & vbNewLine
             sSQL += "       FROM EmailLogHeader " & vbNewLine
             sSQL += "       INNER JOIN EmailLogLines ON EmailLogLines.HeaderID = EmailLogHeader.ID " & vbNewLine

@@ -475,7 +475,7 @@ Implements iGetDetails
             Dim dtsSMSTemplate As DataSet
             ' The mailing type is mapped to a TemplateForID through the EXPORT_MAILING_TYPE
             ' parameter before the active templates are searched.
-            Dim lTemplateForID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eMailType, ReturnTypes.ID, False)
+            Dim lTemplateForID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eMailType, ReturnTypes.NumField1, False)
 
             sSQL = GetSQL_SMSTemplate(typConnection, " WHERE [TemplateForID] = " & lTemplateForID & " AND Active = " & 1)
             dtsSMSTemplate = typConnection.dbcConnector.GetDataSet(sSQL)

@@ -17,15 +17,15 @@ Partial Public Class clsSalesOrder
             Dim strSQL As String
 
             strSQL = "SELECT ID FROM SalesOrder WHERE StockReOrderID = " & typSalesOrder.StockReOrderID & " AND ID <> " & typSalesOrder.ID
-            strSQL &= " AND OperationalStatusID IN (" & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 1, ManageParameters.ReturnTypes.ID)
-            strSQL &= ", " & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.ID)
-            strSQL &= ", " & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.ID)
-            strSQL &= ", " & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.ID)
+            strSQL &= " AND OperationalStatusID IN (" & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 1, ManageParameters.ReturnTypes.NumField1)
+            strSQL &= ", " & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.NumField1)
+            strSQL &= ", " & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 3, ManageParameters.ReturnTypes.NumField1)
+            strSQL &= ", " & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 4, ManageParameters.ReturnTypes.NumField1)
             strSQL &= ")" 'Check if there are other sales orders, if not then update the reOrder status
             RecordSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(RecordSet)
                 Case TrueFalseErrorType.True
-                    strSQL = "UPDATE StockReOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_REPLENISH_STATUS", 3, ManageParameters.ReturnTypes.ID) & " WHERE ID = " & typSalesOrder.StockReOrderID
+                    strSQL = "UPDATE StockReOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_REPLENISH_STATUS", 3, ManageParameters.ReturnTypes.NumField1) & " WHERE ID = " & typSalesOrder.StockReOrderID
                     Return typConnection.dbcConnector.ExecTransaction(strSQL)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
@@ -351,7 +351,7 @@ Partial Public Class clsSalesOrder
                         strInvoiceNo = CStr(tblDataset.Tables(0).Rows(0)("InvoiceNo"))
                         typSalesOrder.DepositDetails.PaymentReference = strInvoiceNo
                         'Check if the invoice has been allocated, if not then allocate the deposits
-                        If tblDataset.Tables(0).Rows(0)("StatusID") = clsParamVar.GetID(typConnection, "INVOICE_STATUS", 0, ManageParameters.ReturnTypes.ID) Then
+                        If tblDataset.Tables(0).Rows(0)("StatusID") = clsParamVar.GetID(typConnection, "INVOICE_STATUS", 0, ManageParameters.ReturnTypes.NumField1) Then
                             Dim typInvoiceUpdate As cls_InvoiceUpdate = clsInvoiceUpdate.GetInvoiceUpdateFromInvoice(typSalesOrder.InvoiceID, typConnection)
                             strSQL = clsInvoiceUpdate.GetSQL_Save_InvoiceUpdate(typInvoiceUpdate, typConnection)
                             bOK = (strSQL <> "")
@@ -371,7 +371,7 @@ Partial Public Class clsSalesOrder
                         'Get an existing debtor transaction for invoice 
                         Dim typExistingInvoice As cls_DebtorTransaction
                         'Get the document ref type of invoice.
-                        Dim lDebtorTransactionID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 1, ManageParameters.ReturnTypes.ID)
+                        Dim lDebtorTransactionID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 1, ManageParameters.ReturnTypes.NumField1)
                         'Get the debtor Transaction for the invoice.
                         typExistingInvoice = clsDebtorTransaction.GetDebtorTransaction(lDebtorTransactionID, typSalesOrder.InvoiceID, typSalesOrder.DepositDetails.ReceiptDate, typConnection)
 
@@ -382,7 +382,7 @@ Partial Public Class clsSalesOrder
                         ReDim typSalesOrder.DepositDetails.Details(0)
                         typSalesOrder.DepositDetails.Details(0) = New cls_FMS_CashReceiptsLines
                         typSalesOrder.DepositDetails.Details(0).DocRefID = typSalesOrder.InvoiceID
-                        typSalesOrder.DepositDetails.Details(0).DocRefTypeID = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 1, ManageParameters.ReturnTypes.ID)  'Invoice
+                        typSalesOrder.DepositDetails.Details(0).DocRefTypeID = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 1, ManageParameters.ReturnTypes.NumField1)  'Invoice
                         typSalesOrder.DepositDetails.Details(0).AmountPaid = typSalesOrder.DepositDetails.TotalAmount
                         typSalesOrder.DepositDetails.Details(0)._OriginalAmount = typSalesOrder.TotalAmount
                         typSalesOrder.DepositDetails.Details(0)._OpeningBalance = cNewAmount

@@ -526,7 +526,7 @@ Partial Public Class clsSalesOrder
                 ' This means a pro-forma invoice exists.
                 If Not typSalesOrder.ProFormaInvoiceID <= 0 Then
                     sSQL = "SELECT TOP 1 ID FROM FMS_CashReceiptsHeader WHERE ProFormaInvoiceID = " & typSalesOrder.ProFormaInvoiceID
-                    sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ManageParameters.ReturnTypes.ID, False)
+                    sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ManageParameters.ReturnTypes.NumField1, False)
 
                     dsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 

@@ -280,7 +280,7 @@ Partial Public Class clsSalesOrder
             End If
 
             ' Forecast orders are ignored, so a forecast may share a reference with a real order.
-            sSQL = sSQL & " AND OperationalStatusID <> " & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Forecast, ManageParameters.ReturnTypes.ID, False)
+            sSQL = sSQL & " AND OperationalStatusID <> " & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Forecast, ManageParameters.ReturnTypes.NumField1, False)
             DSet = typConnection.dbcConnector.GetDataSet(sSQL)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(DSet)
@@ -478,7 +478,7 @@ Partial Public Class clsSalesOrder
             If UpdateSalesOrder Then UpdateSalesOrder = clsPalletTracking.SaveDocumentPalletTrackingRecords(ePalletTrackingReferenceType.SalesOrder, typSalesOrder.ID, typSalesOrder.PalletTrackingLines, typConnection)
 
             'Creates a corresponding Purchase Order to support stock needed for this sales order When it is entered/confirmed
-            If (UpdateSalesOrder AndAlso Not bDespatch) And typSalesOrder.FinancialStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Open, ManageParameters.ReturnTypes.ID, False) AndAlso typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Confirmed, ManageParameters.ReturnTypes.ID, False) Then
+            If (UpdateSalesOrder AndAlso Not bDespatch) And typSalesOrder.FinancialStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Open, ManageParameters.ReturnTypes.NumField1, False) AndAlso typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Confirmed, ManageParameters.ReturnTypes.NumField1, False) Then
                 ' A replenishment purchase order is made only when the order is not being
                 ' despatched, is financially Open and is physically Confirmed.
                 UpdateSalesOrder = UpdateReplenishPurchaseOrder(typSalesOrder, typConnection)

@@ -17,7 +17,7 @@ Public Class clsSalesOrderAutoDespatch
 
             ' An order already at this status counts as done. Nothing is changed, and
             ' bWasAbletoPick keeps the caller's value.
-            If typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.ID, False) Then
+            If typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.NumField1, False) Then
                 Return True
             End If
 
@@ -30,7 +30,7 @@ Public Class clsSalesOrderAutoDespatch
 
                 ' Deletes every lock of this type on the order, whoever holds it. Only the
                 ' numeric ID goes into the SQL.
-                strSQL = "DELETE FROM RecordLock WHERE RefTypeID = " & clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 91, ManageParameters.ReturnTypes.ID, False)
+                strSQL = "DELETE FROM RecordLock WHERE RefTypeID = " & clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 91, ManageParameters.ReturnTypes.NumField1, False)
                 strSQL &= " AND ReferenceID = " & lSalesOrderID
                 typConnection.dbcConnector.ExecSQL(strSQL)
 
@@ -53,7 +53,7 @@ Public Class clsSalesOrderAutoDespatch
                 bWasAbletoPick = True
                 ' Overwrites the pick job generated status set during picking, so the saved
                 ' order goes straight to the status checked at the top.
-                typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.ID, False)
+                typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.NumField1, False)
                 typSalesOrder.DespatchDate = Now()
                 Return clsSalesOrder.UpdateSalesOrder(typSalesOrder, True, False, False, bAllowNegatives, typConnection, False, False, Nothing, Nothing, False, 0)
 
@@ -82,7 +82,7 @@ Public Class clsSalesOrderAutoDespatch
 
             Dim typSalesOrder As cls_SalesOrder = clsSalesOrder.GetSalesOrderDetail(typPurchaseOrder.SalesOrderID, typConnection)
 
-            If typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.ID, False) Then
+            If typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.NumField1, False) Then
                 Return True
             End If
 
@@ -91,7 +91,7 @@ Public Class clsSalesOrderAutoDespatch
 
             If bRemoveRecordlocks Then
 
-                strSQL = "DELETE FROM RecordLock WHERE RefTypeID = " & clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 91, ManageParameters.ReturnTypes.ID, False)
+                strSQL = "DELETE FROM RecordLock WHERE RefTypeID = " & clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 91, ManageParameters.ReturnTypes.NumField1, False)
                 strSQL &= " AND ReferenceID = " & typPurchaseOrder.SalesOrderID
                 typConnection.dbcConnector.ExecSQL(strSQL)
 
@@ -106,7 +106,7 @@ Public Class clsSalesOrderAutoDespatch
             ''We do not need a PickHeader for all Orders...
             If AutoGeneratePick_FromPurchaseOrder(typSalesOrder, typPurchaseOrder, False, typConnection) Then
                 bWasAbletoPick = True
-                typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.ID, False)
+                typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 6, ManageParameters.ReturnTypes.NumField1, False)
                 typSalesOrder.DespatchDate = Now()
                 ' Same save as DespatchSalesOrder except for the eighth argument.
                 Return clsSalesOrder.UpdateSalesOrder(typSalesOrder, True, False, False, bAllowNegatives, typConnection, False, True, Nothing, Nothing, False, 0)

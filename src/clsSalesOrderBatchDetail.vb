@@ -392,7 +392,7 @@ Public Class clsSalesOrderBatchDetail
                 GetSQL_RollbackReservations &= " AND (WMS_ProdWHBatchBin.UseByDate = Lines.UseByDate OR (WMS_ProdWHBatchBin.UseByDate IS NULL AND Lines.UseByDate IS NULL)) " & vbNewLine
                 GetSQL_RollbackReservations &= " AND (WMS_ProdWHBatchBin.MfgDate = Lines.MfgDate OR (WMS_ProdWHBatchBin.MfgDate IS NULL AND Lines.MfgDate IS NULL)) " & vbNewLine
                 GetSQL_RollbackReservations &= ")" & vbNewLine
-            ElseIf (lPrevStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 1, ReturnTypes.ID, False)) And (lPrevStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 2, ReturnTypes.ID, False)) Then
+            ElseIf (lPrevStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 1, ReturnTypes.NumField1, False)) And (lPrevStatusID <> clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", 2, ReturnTypes.NumField1, False)) Then
                 GetSQL_RollbackReservations &= "           UPDATE " & vbNewLine
                 GetSQL_RollbackReservations &= "              [WMS_ProdWHBatchBin] " & vbNewLine
                 GetSQL_RollbackReservations &= "           SET " & vbNewLine

@@ -751,7 +751,7 @@ Public Class clsStockMovement
             typStockMovement = GetStockMovement(lStockMovement, typConnection)
             ' A movement already at the STOCK_MOVEMENT_STATUS value with parameter index 2 cannot
             ' be cancelled again.
-            If typStockMovement.StatusID = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 2, ManageParameters.ReturnTypes.ID, False) Then
+            If typStockMovement.StatusID = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False) Then
                 typConnection.chlHandler.MLMsg_Handler("clsStockMovement_1", MsgBoxStyle.Exclamation, New String() {})
                 Exit Sub
             End If
@@ -769,7 +769,7 @@ Public Class clsStockMovement
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
                 Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("clsStockMovement_2", MsgBoxStyle.Exclamation, New String() {})
-                    sSQL = "UPDATE StockMovement SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 2, ManageParameters.ReturnTypes.ID, False)
+                    sSQL = "UPDATE StockMovement SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False)
                     sSQL &= " WHERE ID = " & lStockMovement
                     typConnection.dbcConnector.ExecSQL(sSQL)
                     Exit Sub

@@ -418,7 +418,7 @@ Public Class clsStockOrderBatchDetail
         sSQL &= "       WHERE [StockOrder].[ID] = " & lStockOrderID & vbCrLf
         ' Orders whose status is the STOCK_ORDER_STATUS parameter fetched here are skipped, so
         ' their on-order quantities are left unchanged.
-        sSQL &= "       AND StockOrder.StatusID <> " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", 5, ManageParameters.ReturnTypes.ID, False)
+        sSQL &= "       AND StockOrder.StatusID <> " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", 5, ManageParameters.ReturnTypes.NumField1, False)
         sSQL &= "       GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID, StockOrderBatchDetail.SerialBatch," &
                 "       StockOrderBatchDetail.GradeID, StockOrderBatchDetail.UseByDate, StockOrderBatchDetail.MfgDate "
         sSQL &= " 	) AS StockOrderBatches" & vbCrLf

@@ -381,7 +381,7 @@ Public Class clsStocktakeLine
 
       ' The status ID is looked up on every call, and its text replaces the placeholder in the
       ' grid SQL.
-      sSQL = sSQL.Replace("%EntryCompletedStatusID%", clsParamVar.GetID(typConnection, "STOCKTAKE_STATUS", 3, ManageParameters.ReturnTypes.ID, False))
+      sSQL = sSQL.Replace("%EntryCompletedStatusID%", clsParamVar.GetID(typConnection, "STOCKTAKE_STATUS", 3, ManageParameters.ReturnTypes.NumField1, False))
 
       'language
       sSQL = sSQL.Replace("%LangID%", typConnection.chlHandler.Language.CurrentLanguageID)

@@ -177,7 +177,7 @@ Partial Public Class clsTMS_Manifest
     Public Shared Function GetTMS_ManifestExists(ByVal sManifestNo As String, ByVal typConnection As clsConnectionVars) As Boolean
         Dim sSQL As String
         Try
-            sSQL = "SELECT ID FROM TMS_Manifest WHERE ManifestNo = " & typConnection.dbcConnector.Str2SQL(sManifestNo)
+            sSQL = "SELECT ID FROM TMS_Manifest WHERE ManifestNumber = " & typConnection.dbcConnector.Str2SQL(sManifestNo)
             Dim dstDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstDataset)
                 Case TrueFalseErrorType.True

@@ -631,7 +631,7 @@ Partial Public Class clsTMS_Manifest
 
             ' the where condition "StatusID <> ..." will exclude the Cancelled sub manifests
             sSQL = GetSQL_TMS_Manifest(" WHERE ParentID = " & lParentManifestID _
-                                             & " AND StatusID <> " & clsParamVar.GetID(typConnection, "MANIFEST_STATUS", -1, ManageParameters.ReturnTypes.ID, False), typConnection)
+                                             & " AND StatusID <> " & clsParamVar.GetID(typConnection, "MANIFEST_STATUS", -1, ManageParameters.ReturnTypes.NumField1, False), typConnection)
 
             With typConnection.dbcConnector
                 dsTemp = .GetDataSet(sSQL)
@@ -687,7 +687,7 @@ Partial Public Class clsTMS_Manifest
             ' Unlike GetSubManifest, there is no guard on the parent ID here. A value of 0 or less
             ' simply runs the query and matches whatever rows carry that ParentID.
             sSQL &= " ParentID = " & lParentManifestID
-            sSQL &= " AND StatusID <> " & clsParamVar.GetID(typConnection, "MANIFEST_STATUS", -1, ManageParameters.ReturnTypes.ID, False)
+            sSQL &= " AND StatusID <> " & clsParamVar.GetID(typConnection, "MANIFEST_STATUS", -1, ManageParameters.ReturnTypes.NumField1, False)
             sSQL &= " ORDER BY ID "
 
             With typConnection.dbcConnector

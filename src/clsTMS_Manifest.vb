@@ -353,7 +353,7 @@ Partial Public Class clsTMS_Manifest
             sSQL &= ", [ExternalReference] "
             sSQL &= ", [TotalRevenue] "
             sSQL &= ", [DateCreated] "
-            sSQL &= ", [ExportedToFleetManager] "
+            sSQL &= ", [ExportedToFleetManager], [DepartmentID] "
             sSQL &= " FROM [TMS_Manifest] "
             sSQL &= sCondition
 

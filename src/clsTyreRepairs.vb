@@ -477,7 +477,7 @@ Public Class clsTyreRepairs
 
             ' An open repair is one whose status equals the ID found for parameter
             ' TYREREPAIR_STATUS entry 1.
-            lStatusID_Entered = clsParamVar.GetID(typConnection, "TYREREPAIR_STATUS", 1, ReturnTypes.ID, False)
+            lStatusID_Entered = clsParamVar.GetID(typConnection, "TYREREPAIR_STATUS", 1, ReturnTypes.NumField1, False)
 
             'check for exisiting records
 

@@ -28,7 +28,7 @@ Public Class clsUser
             sSQL &= "	,Manager.ID " & vbNewLine
             sSQL &= " FROM" & vbNewLine
             sSQL &= "	User_UserGroup U_UG" & vbNewLine
-            sSQL &= "	INNER JOIN UserGroup UG ON (U_UG.UserGroupID = UG.ID AND UserID = " & typConnection.chlHandler.UserID & ")" & vbNewLine
+            sSQL &= "	INNER JOIN UserGroup UG ON (U_UG.UserGroupID = UG.ID AND UserID = " & lUserID & ")" & vbNewLine
             sSQL &= "	LEFT JOIN [User] Manager ON UG.ManagerID = Manager.ID" & vbNewLine
             sSQL &= " WHERE" & vbNewLine
             ' Together with the LEFT JOIN, this drops groups whose ManagerID matches no user.

@@ -313,7 +313,10 @@ Public Class SQLServer
     Public Function GetDataTable(ByVal sSQL As String) As DataTable Implements iDatabaseInterface.GetDataTable
         Dim dtsResult As DataSet = GetDataSet(sSQL)
         If dtsResult Is Nothing OrElse dtsResult.Tables.Count = 0 Then Return Nothing
-        Return dtsResult.Tables(0)
+        ' The table is taken out of its data set, so callers can add it to a data set of their own.
+        Dim dtaResult As DataTable = dtsResult.Tables(0)
+        dtsResult.Tables.Remove(dtaResult)
+        Return dtaResult
     End Function
 
     ''' <summary>

@@ -25,8 +25,10 @@ Public Class XtraDBGrid
     Public Property ShowTopRow As Long
     Public Property SelectFullRow As Boolean
 
+    ''' <summary>The main view is an XtraDBGridView from the start, as callers take it before InitialiseGrid.</summary>
     Public Sub New()
         ContextMenuStrip = _menu.Menu
+        MainView = New XtraDBGridView(Me)
     End Sub
 
     ''' <summary>The names of the context menu's items.</summary>

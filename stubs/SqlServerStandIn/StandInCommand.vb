@@ -51,6 +51,8 @@ Public Class StandInCommand
     End Function
 
     Public Overrides Function ExecuteNonQuery() As Integer
+        ' As SqlCommand, a command with no text is refused.
+        If String.IsNullOrEmpty(CommandText) Then Throw New InvalidOperationException("ExecuteNonQuery: CommandText property has not been initialized")
         Dim iAffected As Integer
         RunBatch(TSqlBatch.Parse(CommandText), iAffected)
         Return iAffected

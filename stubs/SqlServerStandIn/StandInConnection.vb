@@ -10,7 +10,7 @@ Public Class StandInConnection
     Friend ReadOnly Inner As New SqliteConnection
 
     Shared Sub New()
-        For Each typ In {GetType(TSqlGetDate), GetType(TSqlSysDateTimeOffset), GetType(TSqlLen), GetType(TSqlDateAdd), GetType(TSqlDateDiff), GetType(TSqlConvert)}
+        For Each typ In {GetType(TSqlGetDate), GetType(TSqlSysDateTimeOffset), GetType(TSqlLen), GetType(TSqlDateAdd), GetType(TSqlDateDiff), GetType(TSqlConvert), GetType(TSqlRight), GetType(TSqlRegexp), GetType(TSqlRaisError)}
             SqliteFunction.RegisterFunction(typ)
         Next
     End Sub

@@ -1,8 +1,8 @@
 ' Stands in for SQL Server's reading of a T-SQL batch: splits the batch into statements, reads
 ' IF ... [ELSE ...] for the command to choose a branch, and rewrites, in each statement, only what
 ' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM, IDENTITY columns, date parts,
-' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS and OBJECT_ID, [alias] = expression in a SELECT
-' list, + joining text). SQLite runs the result.
+' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
+' list, + joining text, UPDATE ... FROM that names its target again). SQLite runs the result.
 
 Friend Enum TokenKind
     Space
@@ -61,6 +61,9 @@ Friend Module TSqlBatch
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
     Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
     Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
+    ''' <summary>SQL Server's own @@ functions; any other @@name is a variable of the batch.</summary>
+    Private ReadOnly _SystemVariables As String() = {"IDENTITY", "ROWCOUNT", "ERROR", "TRANCOUNT", "VERSION", "SERVERNAME", "SPID",
+                                                     "FETCH_STATUS", "DATEFIRST", "LANGUAGE", "LANGID", "NESTLEVEL", "PROCID", "DBTS"}
 
     ''' <summary>Reads a T-SQL batch into the statements to run, each rewritten for SQLite.</summary>
     Public Function Parse(sBatch As String) As List(Of TSqlStatement)
@@ -217,7 +220,10 @@ Friend Module TSqlBatch
                 lst.Add(New Token(TokenKind.Name, sSql.Substring(iStart, i - iStart)))
             ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "@"c OrElse c = "#"c Then
                 While i < n AndAlso (Char.IsLetterOrDigit(sSql(i)) OrElse "_@#$".IndexOf(sSql(i)) >= 0) : i += 1 : End While
-                lst.Add(New Token(TokenKind.Word, sSql.Substring(iStart, i - iStart)))
+                Dim sWord As String = sSql.Substring(iStart, i - iStart)
+                ' A batch's own variable may be named @@X; SQLite's parameter names take one @.
+                If sWord.StartsWith("@@") AndAlso Array.IndexOf(_SystemVariables, sWord.Substring(2).ToUpperInvariant()) < 0 Then sWord = "@__" & sWord.Substring(2)
+                lst.Add(New Token(TokenKind.Word, sWord))
             ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < n AndAlso Char.IsDigit(sSql(i + 1))) Then
                 While i < n AndAlso (Char.IsLetterOrDigit(sSql(i)) OrElse sSql(i) = "."c OrElse
                                      ((sSql(i) = "-"c OrElse sSql(i) = "+"c) AndAlso (sSql(i - 1) = "e"c OrElse sSql(i - 1) = "E"c) AndAlso Not sSql.Substring(iStart, 2).ToLower.StartsWith("0x")))
@@ -361,6 +367,28 @@ Friend Module TSqlBatch
             Return st
         End If
 
+        If tokFirst.IsWord("EXEC", "EXECUTE") Then
+            ' EXEC ('batch'): SQL Server's dynamic SQL; the text runs as a batch of its own.
+            Dim iOpen = NextSignificant(lstTokens, iFirst)
+            Dim iText = If(iOpen >= 0 AndAlso lstTokens(iOpen).IsSymbol("("), NextSignificant(lstTokens, iOpen), -1)
+            If iText >= 0 AndAlso lstTokens(iText).Kind = TokenKind.Text AndAlso NextSignificant(lstTokens, iText) >= 0 AndAlso
+               lstTokens(NextSignificant(lstTokens, iText)).IsSymbol(")") Then
+                Dim sText As String = lstTokens(iText).Text
+                st.Kind = StatementKind.IfElse
+                st.Sql = "SELECT 1"
+                st.ThenPart = Parse(sText.Substring(1, sText.Length - 2).Replace("''", "'"))
+                Return st
+            End If
+        End If
+
+        If tokFirst.IsWord("RAISERROR") Then
+            ' RAISERROR (message, severity, state, ...): SQLite's RAISERROR function fails the statement
+            ' above severity 10 and gives NULL otherwise; nothing is run after it here.
+            st.Kind = StatementKind.IfElse
+            st.Sql = "SELECT " & Rewrite(lstTokens) & " IS NULL"
+            Return st
+        End If
+
         If tokFirst.IsWord("SET") Then
             Dim iVar = NextSignificant(lstTokens, iFirst)
             If iVar >= 0 AndAlso lstTokens(iVar).Text.StartsWith("@") Then
@@ -378,6 +406,74 @@ Friend Module TSqlBatch
         st.Sql = Rewrite(lstTokens)
         Return st
     End Function
+
+    ''' <summary>
+    ''' UPDATE T SET ... FROM [(]T [INNER|LEFT] JOIN X ON c ...[)] or FROM X [INNER] JOIN T ON c: SQLite's UPDATE ... FROM
+    ''' may not name the target again, so T and its join words leave the FROM (which keeps X) and c joins the WHERE.
+    ''' </summary>
+    Private Sub RewriteUpdateFrom(lst As List(Of Token), iUpdate As Integer)
+        Dim iTarget = NextSignificant(lst, iUpdate)
+        If iTarget < 0 Then Exit Sub
+        Dim sTarget As String = lst(iTarget).Text.Trim("["c, "]"c, """"c)
+        ' The FROM and WHERE outside parentheses.
+        Dim iFrom As Integer = -1, iWhere As Integer = -1, iDepth As Integer = 0
+        For j As Integer = iTarget + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso iFrom < 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j
+            If iDepth = 0 AndAlso iFrom >= 0 AndAlso lst(j).IsWord("WHERE") Then iWhere = j : Exit For
+        Next
+        If iFrom < 0 Then Exit Sub
+        Dim iSource = NextSignificant(lst, iFrom)
+        ' FROM (T JOIN X ON c): the parentheses around the whole join go first.
+        If iSource >= 0 AndAlso lst(iSource).IsSymbol("(") AndAlso NextSignificant(lst, iSource) >= 0 AndAlso
+           String.Equals(lst(NextSignificant(lst, iSource)).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
+            Dim iClose = MatchingParen(lst, iSource)
+            If NextSignificant(lst, iClose) = iWhere Then
+                lst(iClose) = New Token(TokenKind.Space, " ")
+                lst(iSource) = New Token(TokenKind.Space, " ")
+                iSource = NextSignificant(lst, iFrom)
+            End If
+        End If
+        If iSource < 0 Then Exit Sub
+        Dim iCutFrom As Integer = iSource
+        Dim iJoin = NextSignificant(lst, iSource)
+        While iJoin >= 0 AndAlso lst(iJoin).IsWord("INNER", "LEFT", "OUTER")
+            iJoin = NextSignificant(lst, iJoin)
+        End While
+        If iJoin < 0 OrElse Not lst(iJoin).IsWord("JOIN") Then Exit Sub
+        If Not String.Equals(lst(iSource).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
+            ' FROM X [INNER] JOIN T ON c: T and its join words leave the FROM instead (which keeps X).
+            iCutFrom = NextSignificant(lst, iSource)
+            iJoin = NextSignificant(lst, iJoin)
+            If iJoin < 0 OrElse Not String.Equals(lst(iJoin).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then Exit Sub
+            If NextSignificant(lst, iJoin) < 0 OrElse Not lst(NextSignificant(lst, iJoin)).IsWord("ON") Then Exit Sub
+        End If
+        ' The ON of that join runs to the next join word, the WHERE, or the end.
+        Dim iOn As Integer = -1, iOnEnd As Integer = If(iWhere >= 0, iWhere - 1, lst.Count - 1)
+        iDepth = 0
+        For j As Integer = iJoin + 1 To If(iWhere >= 0, iWhere - 1, lst.Count - 1)
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso iOn < 0 AndAlso lst(j).IsWord("ON") Then iOn = j : Continue For
+            If iDepth = 0 AndAlso iOn >= 0 AndAlso lst(j).IsWord("INNER", "LEFT", "RIGHT", "CROSS", "JOIN", "FULL") Then iOnEnd = j - 1 : Exit For
+        Next
+        If iOn < 0 Then Exit Sub
+        Dim lstCondition As List(Of Token) = lst.GetRange(iOn + 1, iOnEnd - iOn)
+        If iWhere >= 0 Then
+            lstCondition.Insert(0, New Token(TokenKind.Symbol, "("))
+            lstCondition.Add(New Token(TokenKind.Symbol, ")"))
+            lstCondition.Add(New Token(TokenKind.Word, " AND "))
+            lst.InsertRange(iWhere + 1, lstCondition)
+            lst.RemoveRange(iOn, iOnEnd - iOn + 1)
+        Else
+            lst.RemoveRange(iOn, iOnEnd - iOn + 1)
+            lstCondition.Insert(0, New Token(TokenKind.Word, " WHERE "))
+            lstCondition.Add(New Token(TokenKind.Space, " "))
+            lst.InsertRange(iOn, lstCondition)
+        End If
+        lst.RemoveRange(iCutFrom, iJoin - iCutFrom + 1)
+    End Sub
 
     ''' <summary>Splits tokens iFrom..iTo at the commas outside parentheses.</summary>
     Private Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
@@ -408,6 +504,8 @@ Friend Module TSqlBatch
             bCreateTable = iSecond >= 0 AndAlso lst(iSecond).IsWord("TABLE")
         End If
 
+        If iFirst >= 0 AndAlso lst(iFirst).IsWord("UPDATE") Then RewriteUpdateFrom(lst, iFirst)
+
         Dim i As Integer = 0
         While i < lst.Count
             Dim tok = lst(i)
@@ -424,6 +522,14 @@ Friend Module TSqlBatch
                 lst(i) = New Token(TokenKind.Word, "changes()")
             ElseIf tok.IsWord("SCOPE_IDENTITY") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "last_insert_rowid")
+            ElseIf tok.IsWord("RIGHT") AndAlso bCall Then
+                ' RIGHT(text, n): SQLite takes RIGHT for a join word; quoted, it names the function.
+                lst(i) = New Token(TokenKind.Word, """RIGHT""")
+            ElseIf tok.IsWord("LIKE") AndAlso iNext >= 0 AndAlso lst(iNext).Kind = TokenKind.Text AndAlso lst(iNext).Text.Contains("[") AndAlso
+                   (NextSignificant(lst, iNext) < 0 OrElse Not lst(NextSignificant(lst, iNext)).IsWord("ESCAPE")) Then
+                ' LIKE 'SO[0-9]%': SQLite's LIKE knows no [ ] classes; the same test as a regular expression.
+                lst(i) = New Token(TokenKind.Word, "REGEXP")
+                lst(iNext) = New Token(TokenKind.Text, "'" & TSqlLikePattern.ToRegex(lst(iNext).Text.Substring(1, lst(iNext).Text.Length - 2).Replace("''", "'")).Replace("'", "''") & "'")
             ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "IFNULL")
             ElseIf tok.IsWord("DATEADD", "DATEDIFF") AndAlso bCall Then
@@ -480,7 +586,7 @@ Friend Module TSqlBatch
                     lst.Insert(i + 1, New Token(TokenKind.Word, " FROM"))
                 End If
             ElseIf tok.IsWord("SELECT") Then
-                RewriteTop(lst, i)
+                i += RewriteTop(lst, i)
                 RewriteAliases(lst, i)
             ElseIf tok.IsWord("SYS") AndAlso iNext >= 0 AndAlso lst(iNext).IsSymbol(".") AndAlso
                    NextSignificant(lst, iNext) >= 0 AndAlso lst(NextSignificant(lst, iNext)).IsWord("COLUMNS") Then
@@ -488,6 +594,15 @@ Friend Module TSqlBatch
                 lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
                 lst.Insert(i, New Token(TokenKind.Word, "(SELECT c.name AS name, m.rowid AS object_id FROM sqlite_master AS m " &
                                                         "JOIN pragma_table_info(m.name) AS c WHERE m.type IN ('table', 'view'))"))
+            ElseIf tok.IsWord("COL_LENGTH") AndAlso bCall Then
+                ' COL_LENGTH('T', 'C'): NULL when T has no column C; SQLite keeps no byte length, so a
+                ' column that exists gives 1.
+                Dim iClose = MatchingParen(lst, iNext)
+                Dim lstArgs = SplitTopLevel(lst, iNext + 1, iClose - 1)
+                Dim sCall As String = "(SELECT CASE WHEN COUNT(*) > 0 THEN 1 END FROM pragma_table_info(" & Join(lstArgs(0), 0, lstArgs(0).Count - 1) &
+                                      ") WHERE name = " & Join(lstArgs(1), 0, lstArgs(1).Count - 1) & " COLLATE NOCASE)"
+                lst.RemoveRange(i, iClose - i + 1)
+                lst.Insert(i, New Token(TokenKind.Word, sCall))
             ElseIf tok.IsWord("OBJECT_ID") AndAlso bCall Then
                 ' OBJECT_ID('T'): the table's or view's row in SQLite's catalogue, as SYS.COLUMNS gives it.
                 lst.Insert(MatchingParen(lst, iNext) + 1, New Token(TokenKind.Word, " COLLATE NOCASE)"))
@@ -578,7 +693,7 @@ Friend Module TSqlBatch
             Else
                 Dim iBefore = PrevSignificant(lst, iLeft)
                 If iBefore >= 0 AndAlso lst(iBefore).Kind = TokenKind.Symbol AndAlso Array.IndexOf(_Arithmetic, lst(iBefore).Text) >= 0 Then bChain = False
-                If IsTextForCertain(lst(iLeft), PrevSignificant(lst, i) - iLeft) Then bText = True
+                If IsTextForCertain(lst(iLeft), PrevSignificant(lst, i) - iLeft) OrElse IsTextCast(lst, iLeft, PrevSignificant(lst, i)) Then bText = True
             End If
             Dim iPlus As Integer = i
             While bChain
@@ -589,7 +704,7 @@ Friend Module TSqlBatch
                     bChain = False
                     Exit While
                 End If
-                If IsTextForCertain(lst(iTerm), iTermEnd - iTerm) Then bText = True
+                If IsTextForCertain(lst(iTerm), iTermEnd - iTerm) OrElse IsTextCast(lst, iTerm, iTermEnd) Then bText = True
                 iLast = iTermEnd
                 Dim iAfter = NextSignificant(lst, iTermEnd)
                 If iAfter >= 0 AndAlso lst(iAfter).IsSymbol("+") Then
@@ -604,7 +719,8 @@ Friend Module TSqlBatch
                     lst(j) = New Token(TokenKind.Symbol, "||")
                 Next
             End If
-            i = Math.Max(iLast, i) + 1
+            ' On from the next token, not past the chain: a term's parentheses may hold a chain of their own.
+            i += 1
         End While
     End Sub
 
@@ -617,6 +733,23 @@ Friend Module TSqlBatch
         Return sValue <> "" AndAlso
                Not Double.TryParse(sValue, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, dbl) AndAlso
                Not DateTime.TryParse(sValue, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dte)
+    End Function
+
+    ''' <summary>True for a term CAST(x AS a text type) from iStart to iEnd: text, whatever x is.</summary>
+    Private Function IsTextCast(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        If iStart < 0 OrElse iEnd <= iStart OrElse Not lst(iStart).IsWord("CAST") Then Return False
+        Dim iOpen = NextSignificant(lst, iStart)
+        If iOpen < 0 OrElse Not lst(iOpen).IsSymbol("(") OrElse MatchingParen(lst, iOpen) <> iEnd Then Return False
+        Dim iDepth As Integer = 0
+        For j As Integer = iOpen + 1 To iEnd - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsWord("AS") Then
+                Dim iType = NextSignificant(lst, j)
+                Return iType >= 0 AndAlso lst(iType).IsWord(_TextTypes)
+            End If
+        Next
+        Return False
     End Function
 
     ''' <summary>The first token of the term that ends at iEnd, or -1 where it is no plain term.</summary>
@@ -698,11 +831,15 @@ Friend Module TSqlBatch
         Return iEnd
     End Function
 
-    ''' <summary>SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n, at the end of that SELECT.</summary>
-    Private Sub RewriteTop(lst As List(Of Token), iSelect As Integer)
+    ''' <summary>
+    ''' SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n, at the end of that SELECT. A SELECT
+    ''' that is one part of a UNION/EXCEPT/INTERSECT becomes SELECT * FROM (SELECT ... LIMIT n), as SQLite
+    ''' takes LIMIT only at the end of the whole compound. Returns the tokens inserted before iSelect.
+    ''' </summary>
+    Private Function RewriteTop(lst As List(Of Token), iSelect As Integer) As Integer
         Dim iTop = NextSignificant(lst, iSelect)
         If iTop >= 0 AndAlso lst(iTop).IsWord("DISTINCT", "ALL") Then iTop = NextSignificant(lst, iTop)
-        If iTop < 0 OrElse Not lst(iTop).IsWord("TOP") Then Exit Sub
+        If iTop < 0 OrElse Not lst(iTop).IsWord("TOP") Then Return 0
         Dim iCount = NextSignificant(lst, iTop)
         Dim iCountEnd As Integer = If(lst(iCount).IsSymbol("("), MatchingParen(lst, iCount), iCount)
         Dim sLimit As String = " LIMIT " & Join(lst, iCount, iCountEnd) & " "
@@ -710,18 +847,25 @@ Friend Module TSqlBatch
         ' The SELECT ends at the ")" that closes its parentheses, or at the statement's end.
         Dim iEnd As Integer = lst.Count
         Dim iDepth As Integer = 0
+        Dim iPrev = PrevSignificant(lst, iSelect)
+        If iPrev >= 0 AndAlso lst(iPrev).IsWord("ALL") Then iPrev = PrevSignificant(lst, iPrev)
+        Dim bCompound As Boolean = iPrev >= 0 AndAlso lst(iPrev).IsWord("UNION", "EXCEPT", "INTERSECT")
         For j As Integer = iCountEnd + 1 To lst.Count - 1
             If lst(j).IsSymbol("(") Then iDepth += 1
             If lst(j).IsSymbol(")") Then
                 iDepth -= 1
                 If iDepth < 0 Then iEnd = j : Exit For
             End If
+            If iDepth = 0 AndAlso lst(j).IsWord("UNION", "EXCEPT", "INTERSECT") Then iEnd = j : bCompound = True : Exit For
         Next
-        lst.Insert(iEnd, New Token(TokenKind.Word, sLimit))
+        lst.Insert(iEnd, New Token(TokenKind.Word, sLimit & If(bCompound, ") ", "")))
         For j As Integer = iTop To iCountEnd
             lst(j) = New Token(TokenKind.Space, " ")
         Next
-    End Sub
+        If Not bCompound Then Return 0
+        lst.Insert(iSelect, New Token(TokenKind.Word, "SELECT * FROM ("))
+        Return 1
+    End Function
 
     ''' <summary>
     ''' In CREATE TABLE: an IDENTITY column becomes SQLite's INTEGER PRIMARY KEY AUTOINCREMENT, and text

@@ -1,5 +1,5 @@
 ' Stands in for SQL Server's built-in functions that SQLite lacks (GETDATE, SYSDATETIMEOFFSET, DATEADD,
-' DATEDIFF, LEN, CONVERT), added to SQLite as functions of the same name. Dates travel as ISO text, as SQLite keeps them.
+' DATEDIFF, LEN, CONVERT, RIGHT, REGEXP for LIKE with [ ] classes, RAISERROR), added to SQLite as functions of the same name. Dates travel as ISO text, as SQLite keeps them.
 Imports System.Globalization
 
 Friend Module TSqlDates
@@ -22,6 +22,9 @@ Friend Module TSqlDates
            DateTimeOffset.TryParse(sValue, CultureInfo.InvariantCulture, DateTimeStyles.None, dto) Then
             Return dto.DateTime
         End If
+        ' A time alone (e.g. from style 8) is that time on SQL Server's day 0, 1900-01-01.
+        Dim ts As TimeSpan
+        If sValue.Contains(":") AndAlso TimeSpan.TryParse(sValue, CultureInfo.InvariantCulture, ts) Then Return New DateTime(1900, 1, 1).Add(ts)
         Return DateTime.Parse(sValue, CultureInfo.InvariantCulture)
     End Function
 
@@ -165,7 +168,7 @@ Public Class TSqlConvert
             Case 103 : Return "dd/MM/yyyy"
             Case 104 : Return "dd.MM.yyyy"
             Case 105 : Return "dd-MM-yyyy"
-            Case 108 : Return "HH:mm:ss"
+            Case 108, 8 : Return "HH:mm:ss"
             Case 112 : Return "yyyyMMdd"
             Case 120, 20 : Return "yyyy-MM-dd HH:mm:ss"
             Case 121, 21 : Return "yyyy-MM-dd HH:mm:ss.fff"
@@ -173,5 +176,67 @@ Public Class TSqlConvert
             Case 126 : Return "yyyy-MM-ddTHH:mm:ss.fff"
             Case Else : Return Nothing
         End Select
+    End Function
+End Class
+
+<SqliteFunction(Name:="RIGHT", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlRight
+    Inherits SqliteFunction
+    ''' <summary>RIGHT(text, n): the last n characters.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(0)) OrElse IsNull(args(1)) Then Return DBNull.Value
+        Dim sValue As String = Convert.ToString(args(0), CultureInfo.InvariantCulture)
+        Dim iLength As Integer = Math.Max(0, Convert.ToInt32(args(1), CultureInfo.InvariantCulture))
+        Return If(iLength >= sValue.Length, sValue, sValue.Substring(sValue.Length - iLength))
+    End Function
+End Class
+
+''' <summary>T-SQL's LIKE pattern (%, _, [abc], [a-z], [^a]) as a .NET regular expression over the whole text.</summary>
+Friend Module TSqlLikePattern
+    Public Function ToRegex(sPattern As String) As String
+        Dim sb As New System.Text.StringBuilder("^")
+        Dim i As Integer = 0
+        While i < sPattern.Length
+            Dim c As Char = sPattern(i)
+            If c = "%"c Then
+                sb.Append(".*")
+            ElseIf c = "_"c Then
+                sb.Append(".")
+            ElseIf c = "["c AndAlso sPattern.IndexOf("]"c, i + 1) > i Then
+                Dim iClose As Integer = sPattern.IndexOf("]"c, i + 1)
+                Dim sClass As String = sPattern.Substring(i + 1, iClose - i - 1)
+                Dim bNot As Boolean = sClass.StartsWith("^")
+                If bNot Then sClass = sClass.Substring(1)
+                sb.Append(If(bNot, "[^", "[")).Append(sClass.Replace("\", "\\").Replace("[", "\[")).Append("]")
+                i = iClose
+            Else
+                sb.Append(System.Text.RegularExpressions.Regex.Escape(c.ToString()))
+            End If
+            i += 1
+        End While
+        Return sb.Append("$").ToString()
+    End Function
+End Module
+
+<SqliteFunction(Name:="REGEXP", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlRegexp
+    Inherits SqliteFunction
+    ''' <summary>x REGEXP pattern (SQLite calls regexp(pattern, x)), case-insensitive as SQL Server's LIKE.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(0)) OrElse IsNull(args(1)) Then Return DBNull.Value
+        Return If(System.Text.RegularExpressions.Regex.IsMatch(Convert.ToString(args(1), CultureInfo.InvariantCulture), Convert.ToString(args(0), CultureInfo.InvariantCulture),
+                                                                System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline), 1L, 0L)
+    End Function
+End Class
+
+<SqliteFunction(Name:="RAISERROR", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlRaisError
+    Inherits SqliteFunction
+    ''' <summary>RAISERROR (message, severity, state, ...): above severity 10 the statement fails with the message; else nothing.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        If args.Length > 1 AndAlso Not IsNull(args(1)) AndAlso Convert.ToInt64(args(1), CultureInfo.InvariantCulture) > 10 Then
+            Return New Exception(Convert.ToString(args(0), CultureInfo.InvariantCulture))
+        End If
+        Return DBNull.Value
     End Function
 End Class

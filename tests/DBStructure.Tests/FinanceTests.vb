@@ -1,0 +1,202 @@
+''' <summary>Finance: the GL calendar, debtors, creditors, tax and GL journals, on the stand-in database.</summary>
+Public Class FinanceTests
+
+    ''' <summary>Adds a Param row and returns its ID.</summary>
+    Private Shared Function AddParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal dNumField1 As Decimal, Optional ByVal iFlagField1 As Integer = 0) As Long
+        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num", dNumField1}, {"@Flag", iFlagField1}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [FlagField1]) VALUES (@Param, @Code, @Code, @Num, @Flag)", colParameters))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>Saves one period of the GL calendar with every status set to lStatusID.</summary>
+    Private Shared Sub AddPeriod(ByVal typConnection As clsConnectionVars, ByVal sGLPeriod As String, ByVal dteStart As Date, ByVal dteEnd As Date, ByVal lStatusID As Long)
+        Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = 1, .GLPeriod = sGLPeriod, .PeriodStartDate = dteStart, .PeriodEndDate = dteEnd,
+            .PeriodName = sGLPeriod, .PeriodShortName = sGLPeriod, .PeriodStatusID = lStatusID, .DebtorsReceiptsStatusID = lStatusID,
+            .DebtorsInvoicingStatusID = lStatusID, .CreditorsInvoicesStatusID = lStatusID, .CreditorsPaymentsStatusID = lStatusID,
+            .CreditorStatusID = lStatusID, .DebtorStatusID = lStatusID}
+        Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(typPeriod, typConnection))
+    End Sub
+
+    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, digits and starting number.</summary>
+    Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String)
+        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', 4, 1)", colParameters))
+    End Sub
+
+    <Fact>
+    Public Sub GLPeriodOfADateIsFoundAndAClosedPeriodGivesTheNextOpenOne()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddParam(typConnection, "GL_PERIOD_STATUS", "FUTURE", eGL_Period_Status.FUTURE)
+        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lClosedID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "CLOSED", eGL_Period_Status.CLOSED)
+        AddPeriod(typConnection, "202601", #1/1/2026#, #1/31/2026#, lClosedID)
+        AddPeriod(typConnection, "202602", #2/1/2026#, #2/28/2026#, lOpenID)
+        AddPeriod(typConnection, "202603", #3/1/2026#, #3/31/2026#, lOpenID)
+
+        Dim typPeriod As cls_FMS_GL_Calendar = Nothing
+        Assert.True(clsGL_CalendarFunction.GetGLPeriodID(#1/15/2026#, typPeriod, True, typConnection))
+        Assert.Equal("202602", typPeriod.GLPeriod)
+        Assert.Equal(#2/28/2026#, typPeriod.PeriodEndDate)
+        ' Without the open test the period holding the date is found, whatever its status.
+        Assert.Equal("202601", clsGL_CalendarFunction.GetGLPeriod(#1/31/2026#, False, typConnection))
+        Assert.Equal("202603", clsGL_CalendarFunction.GetGLPeriod(#3/1/2026#, True, typConnection))
+        ' No period after the last one.
+        Assert.False(clsGL_CalendarFunction.GetGLPeriodID(#4/1/2026#, typPeriod, True, typConnection))
+        Assert.Equal(0L, typPeriod.ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving a debtor's addresses calls no geocoder.</summary>
+    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
+        Dim colParameters As New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)", colParameters))
+        Return typConnection
+    End Function
+
+    <Fact>
+    Public Sub InsertedDebtorIsFoundWithItsAddressAndTelephone()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim lTermsID As Long = AddParam(typConnection, "TRADING_TERMS", "30D", 30)
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores", .TermsID = lTermsID, .CreditLimit = 5000, .Active = 1, .DateOpened = #3/2/2026#}
+        typDebtor.PostalAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
+        typDebtor.OperationalAddress = New cls_Address With {.Address = "9 Dock Road", .Suburb = "Springfield", .Postcode = "2000"}
+        typDebtor.TelephoneNumbers = {New cls_Telephone With {.TelephoneNo = "02 9999 0000", .IsDefault = 1}}
+
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
+        Dim typRead As cls_Debtor = clsDebtor.GetDebtor(typDebtor.ID, typConnection)
+
+        Assert.True(typDebtor.ID > 0)
+        Assert.Equal("Acme Stores", typRead.DebtorName)
+        Assert.Equal(5000.0, typRead.CreditLimit)
+        Assert.Equal(#3/2/2026#, typRead.DateOpened)
+        Assert.Equal("30D", typRead._TradingTerms.Code)
+        Assert.Equal("9 Dock Road", typRead.OperationalAddress.Address)
+        Assert.Equal("02 9999 0000", Assert.Single(typRead.TelephoneNumbers).TelephoneNo)
+        ' The code is taken; the debtor's own row does not count against itself.
+        Assert.True(clsDebtor.IsExist_Debtor("D001", typConnection))
+        Assert.False(clsDebtor.IsExist_Debtor("D001", typConnection, typDebtor.ID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InsertedCreditorIsFoundWithItsEmailAndTaxType()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        ' A tax type whose FlagField1 is set is exempt: its creditors attract no tax.
+        Dim lExemptID As Long = AddParam(typConnection, "TAX_TYPE", "EXEMPT", 0, 1)
+        Dim typCreditor As New cls_Creditor With {.Code = "C001", .Name = "Paper Mills", .TaxTypeID = lExemptID, .BankName = "First Bank", .BSB = "062-000", .AccountNo = "1234567"}
+        typCreditor.PostalAddress = New cls_Address With {.Address = "4 Mill Lane", .Suburb = "Riverton", .Postcode = "3000"}
+        typCreditor.EmailAddresses = {New cls_Email With {.EmailAddress = "accounts@papermills.example", .IsDefault = 1}}
+
+        Assert.True(clsCreditor.InsertCreditor(typCreditor, typConnection))
+        Dim typRead As cls_Creditor = clsCreditor.GetCreditor(typCreditor.ID, typConnection)
+
+        Assert.True(typCreditor.ID > 0)
+        Assert.Equal("Paper Mills", typRead.Name)
+        Assert.Equal("1234567", typRead.AccountNo)
+        Assert.Equal("Riverton", typRead.PostalAddress.Suburb)
+        Assert.Equal("accounts@papermills.example", Assert.Single(typRead.EmailAddresses).EmailAddress)
+        Assert.Equal(DBConnector.YesNoType.No, typRead._AttractsTax)
+        Assert.True(clsCreditor.IsExist_Creditor("C001", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DefaultTaxRateComesFromTheActiveBASDefaultAndTaxIsBackCalculatedFromATotal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
+        AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", lGSTID, enumParameterStatus.psACTIVE)
+        ' The default tax is kept for the whole process; it is loaded again for this database.
+        clsTax.GetDefaultTaxClass(typConnection)
+
+        Assert.Equal(lGSTID, clsTax.GetDefaultTaxID(typConnection))
+        Assert.Equal(10D, clsTax.GetDefaultTaxRate(typConnection))
+        Assert.Equal("GST", clsTax.GetDefaultTaxCode(typConnection))
+        ' 110.00 including 10% holds 10.00 of tax.
+        Assert.Equal(10D, clsTax.BackCalculateTaxfromTotal(110D, 10D, typConnection, 2))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SavedJournalIsNumberedAndItsLinesAreDistributedToTheGL()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        AddPeriod(typConnection, "202603", #3/1/2026#, #3/31/2026#, lOpenID)
+        Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
+        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "JNL", eDocumentReferenceType.Journal)
+        Dim lEnteredID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
+        AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
+        AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
+
+        Dim typJournal As New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .Amount = 250, .GL_PeriodID = lPeriodID, .JournalDate = #3/15/2026#, .Active = DBConnector.YesNoType.Yes}
+        typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.JournalLineNo = 1, .GL_AccountID = 11, .Amount = 250, .Description = "Expense"},
+                                    New cls_FMS_JournalDetail With {.JournalLineNo = 2, .GL_AccountID = 22, .Amount = -250, .Description = "Accrued"}}
+        Dim typReverse As cls_FMS_JournalHeader = Nothing
+
+        Assert.True(clsJournalFunction.SaveJournal(typJournal, typReverse, False, ICS_Enums.enumFormOpeningMode.New_Mode, #3/15/2026#, 0, typConnection))
+        Dim typRead As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(typJournal.ID, typConnection)
+
+        Assert.Equal("J0001", typRead.JournalNo)
+        Assert.Equal("", typRead.FolioNo)
+        Assert.Equal(lEnteredID, typRead.ReviewProcessStatusID)
+        Assert.Equal(250.0, typRead.Amount)
+        Dim dtaDistribution As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount], [DocumentTypeID], [GL_PeriodID], [JournalLineID] FROM [FMS_DistributionDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [GL_AccountID]")
+        Assert.Equal(2, dtaDistribution.Rows.Count)
+        Assert.Equal(-250D, CDec(dtaDistribution.Rows(1)("Amount")))
+        Assert.Equal(lDocTypeID, CLng(dtaDistribution.Rows(0)("DocumentTypeID")))
+        Assert.Equal(lPeriodID, CLng(dtaDistribution.Rows(0)("GL_PeriodID")))
+        Assert.Equal(typJournal.JournalDetail(0).ID, CLng(dtaDistribution.Rows(0)("JournalLineID")))
+        ' The next journal takes the next number.
+        Dim typSecond As New cls_FMS_JournalHeader With {.JournalDescription = "Second", .GL_PeriodID = lPeriodID, .JournalDate = #3/16/2026#}
+        typSecond.JournalDetail = {}
+        Assert.True(clsJournalFunction.SaveJournal(typSecond, typReverse, False, ICS_Enums.enumFormOpeningMode.New_Mode, #3/16/2026#, 0, typConnection))
+        Assert.Equal("J0002", clsJournalHeader.GetFMS_JournalHeader(typSecond.ID, typConnection).JournalNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InactiveBASDefaultGivesNoDefaultTax()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
+        AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", lGSTID, 0)
+
+        Assert.Equal(0L, clsTax.GetDefaultTaxID(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub EachSubledgerPicksItsOwnOpenPeriod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lClosedID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "CLOSED", eGL_Period_Status.CLOSED)
+        AddPeriod(typConnection, "202601", #1/1/2026#, #1/31/2026#, lOpenID)
+        AddPeriod(typConnection, "202602", #2/1/2026#, #2/28/2026#, lOpenID)
+        ' January's debtor receipts are closed while the ledger itself is still open.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_GL_Calendar] SET [DebtorsReceiptsStatusID] = @Closed WHERE [GLPeriod] = '202601'", New Hashtable From {{"@Closed", lClosedID}}))
+
+        Dim typPeriod As cls_FMS_GL_Calendar = Nothing
+        Assert.True(clsGL_CalendarFunction.GetGLPeriodID(#1/20/2026#, typPeriod, True, typConnection, eGLPeriodStatusField.PeriodStatus))
+        Assert.Equal("202601", typPeriod.GLPeriod)
+        Assert.True(clsGL_CalendarFunction.GetGLPeriodID(#1/20/2026#, typPeriod, True, typConnection, eGLPeriodStatusField.DebtorsReceiptsStatus))
+        Assert.Equal("202602", typPeriod.GLPeriod)
+        Assert.Equal(lClosedID, clsGL_Calendar.GetFMS_GL_Calendar(" WHERE [GLPeriod] = '202601'", typConnection).DebtorsReceiptsStatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PostingsAddToTheDebtorsStoredBalanceAndAMissingDebtorIsEmpty()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D002", .DebtorName = "Corner Deli", .CurrentBalance = 1000}
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
+
+        ' Each posting adds to the value stored at that moment, so postings in one batch all count.
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsDebtor.GetSQL_Update_DebtorCurrentBalance(typDebtor.ID, 250, typConnection) &
+                                                       clsDebtor.GetSQL_Update_DebtorCurrentBalance(typDebtor.ID, -125.5, typConnection)))
+
+        Assert.Equal(1124.5, clsDebtor.GetDebtor(typDebtor.ID, typConnection, True).CurrentBalance)
+        Assert.Equal(0L, clsDebtor.GetDebtor(typDebtor.ID + 1, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

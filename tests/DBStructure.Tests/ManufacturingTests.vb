@@ -1,0 +1,125 @@
+Imports DBConnector
+
+''' <summary>Manufacturing: shifts, work centres, formulas, bills of materials, on the stand-in database.</summary>
+Public Class ManufacturingTests
+
+    ''' <summary>Saves a weekday shift (Monday to Friday) from dtStart to dtEnd and returns its ID.</summary>
+    Private Shared Function SaveWeekdayShift(typConnection As clsConnectionVars, sCode As String, dtStart As Date, dtEnd As Date, iBreakMinutes As Integer) As Long
+        Dim typShift As New cls_Shift With {.Code = sCode, .Name = sCode, .StartTime = dtStart, .EndTime = dtEnd, .BreakMinutes = iBreakMinutes,
+            .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes,
+            .SpanMidnightFlag = If(dtEnd.TimeOfDay < dtStart.TimeOfDay, YesNoType.Yes, YesNoType.No)}
+        Assert.True(clsShift.InsertShift(typShift, typConnection))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    <Fact>
+    Public Sub SavedShiftsAreFoundByTheTimeTheyRun()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDayID As Long = SaveWeekdayShift(typConnection, "DAY", #1/1/1900 8:00:00 AM#, #1/1/1900 4:30:00 PM#, 30)
+        Dim lNightID As Long = SaveWeekdayShift(typConnection, "NIGHT", #1/1/1900 10:00:00 PM#, #1/1/1900 6:00:00 AM#, 30)
+
+        Dim typNight As cls_Shift = clsShift.GetShift(lNightID, typConnection)
+        clsShift.SetShiftActualStartFinishTimes(typNight, #1/5/2027#, typConnection)
+
+        Assert.Equal("NIGHT", typNight.Code)
+        Assert.Equal(450, clsShift.GetShiftWorkMinutes(typNight, typConnection))
+        ' Wednesday 10:00 is the day shift; Monday 23:30, Wednesday 03:00 and Saturday 03:00 (after Friday night) the night shift.
+        Assert.Equal(lDayID, clsShift.GetShiftFromDateTime(#1/6/2027 10:00:00 AM#, typConnection).ID)
+        Assert.Equal(lNightID, clsShift.GetShiftFromDateTime(#1/4/2027 11:30:00 PM#, typConnection).ID)
+        Assert.Equal(lNightID, clsShift.GetShiftFromDateTime(#1/6/2027 3:00:00 AM#, typConnection).ID)
+        Assert.Equal(lNightID, clsShift.GetShiftFromDateTime(#1/9/2027 3:00:00 AM#, typConnection).ID)
+        ' No shift runs on Sunday morning.
+        Assert.Equal(0L, clsShift.GetShiftFromDateTime(#1/10/2027 10:00:00 AM#, typConnection).ID)
+        Assert.True(clsShift.IsExist_Shift("DAY", lNightID, typConnection))
+        Assert.False(clsShift.IsExist_Shift("DAY", lDayID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SavedWorkCentreIsFoundWithItsPreferredShifts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDayID As Long = SaveWeekdayShift(typConnection, "DAY", #1/1/1900 8:00:00 AM#, #1/1/1900 4:30:00 PM#, 30)
+        Dim lNightID As Long = SaveWeekdayShift(typConnection, "NIGHT", #1/1/1900 10:00:00 PM#, #1/1/1900 6:00:00 AM#, 30)
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 7.5, .DirectHour = 42.5}
+        typCentre.PreferredShifts.Add(New cls_MFG_WorkCentreShift With {.ShiftID = lDayID, .Preference = 1})
+
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        Dim typRead As cls_MFG_WorkCentre = clsWorkCentre.GetMFG_WorkCentre(typCentre.ID, typConnection)
+
+        Assert.Equal("Mixing", typRead.Description)
+        Assert.Equal(42.5, typRead.DirectHour)
+        Assert.Equal(42.5, typRead._OrigDirectHour)
+        Dim bPreferred As Boolean = False
+        Assert.True(clsWorkCentre.IsExist_ShiftInWorkCentre(typRead, lDayID, typConnection, bPreferred))
+        Assert.True(bPreferred)
+        Assert.False(clsWorkCentre.IsExist_ShiftInWorkCentre(typCentre.ID, lNightID, typConnection))
+        Assert.True(clsWorkCentre.IsExist_MFG_WorkCentre("MIX1", 0, typConnection))
+        Assert.False(clsWorkCentre.IsExist_MFG_WorkCentre("MIX1", typCentre.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Inserts a product row with the given code and returns its ID.</summary>
+    Private Shared Function SeedProduct(typConnection As clsConnectionVars, sCode As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    <Fact>
+    Public Sub SavedFormulaKeepsItsLinesAndNewVersionsTakeTheDefault()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lRaw1 As Long = SeedProduct(typConnection, "RAW1")
+        Dim lRaw2 As Long = SeedProduct(typConnection, "RAW2")
+        Dim lFinished As Long = SeedProduct(typConnection, "FIN")
+        Dim typFirst As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        typFirst.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .MixHeading = YesNoType.Yes, .MixName = "Mix"})
+        typFirst.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lRaw1, .Quantity = 60})
+        typFirst.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 3, .ParentID = 1, .SortingPosition = 3, .ProductID = lRaw2, .Quantity = 40})
+        typFirst.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lFinished, .IsDefault = 1})
+
+        Assert.True(clsFormula.InsertFML_Formula(typFirst, False, typConnection))
+        Dim typSecond As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint v2", .DefaultEntry = 1, .BaseQty = 100}
+        typSecond.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lRaw1, .Quantity = 100})
+        Assert.True(clsFormula.InsertFML_Formula(typSecond, False, typConnection))
+
+        Dim typFirstRead As cls_FML_Formula = clsFormula.GetFML_Formula(typFirst.ID, typConnection, False, True)
+        Dim typSecondRead As cls_FML_Formula = clsFormula.GetFML_Formula(typSecond.ID, typConnection, False, True)
+        Assert.Equal(1, typFirstRead.Version)
+        Assert.Equal(2, typSecondRead.Version)
+        Assert.Equal(0, typFirstRead.DefaultEntry)
+        Assert.Equal(1, typSecondRead.DefaultEntry)
+        ' The lines under the heading point at the heading's stored ID; the finished product now uses the formula.
+        Dim dtLines As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ParentID] FROM [FML_FormulaLine] WHERE [FormulaID] = " & typFirst.ID & " AND [ProductID] > 0").Tables(0)
+        Assert.Equal(2, dtLines.Rows.Count)
+        Assert.Equal(typFirst.FormulaLines(0).ID, CLng(dtLines.Rows(1)("ParentID")))
+        Assert.Equal(typFirst.ID, CLng(typConnection.dbcConnector.GetDataSet("SELECT [FormulaID] FROM [Product] WHERE [ID] = " & lFinished).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SavedBillOfMaterialsIsTheProductsDefaultWithItsComponents()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = SeedProduct(typConnection, "TABLE")
+        Dim lLeg As Long = SeedProduct(typConnection, "LEG")
+        Dim lTop As Long = SeedProduct(typConnection, "TOP")
+        Dim typFirst As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typFirst.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True},
+                              New cls_MFG_BOMProcess With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lLeg, .Quantity = 4, ._IsNew = True},
+                              New cls_MFG_BOMProcess With {.ID = 3, .ParentID = 1, .SortingPosition = 3, .ProductID = lTop, .Quantity = 1, ._IsNew = True}}
+
+        Assert.True(clsBOM.InsertMFG_BOM(typFirst, typConnection))
+        Dim typSecond As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        Assert.True(clsBOM.InsertMFG_BOM(typSecond, typConnection))
+
+        Assert.Equal(2, clsBOM.GetBOMHeader(typSecond.ID, typConnection).Version)
+        Assert.Equal(typSecond.ID, clsBOM.GetDefaultBOMID(lTable, typConnection))
+        Assert.Equal(0, clsBOM.GetBOMHeader(typFirst.ID, typConnection).DefaultEntry)
+        Dim arrProcesses() As cls_MFG_BOMProcess = clsBOMProcess.GetBOMProcesses(typFirst.ID, typConnection)
+        Assert.Equal(3, arrProcesses.Length)
+        ' The components hang under the stored ID of the top row.
+        Dim typLeg As cls_MFG_BOMProcess = arrProcesses.Single(Function(p) p.ProductID = lLeg)
+        Assert.Equal(typFirst.Processes(0).ID, typLeg.ParentID)
+        Assert.Equal(4D, typLeg.Quantity)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

@@ -1,0 +1,218 @@
+''' <summary>Orders and what they rest on: record locks, document numbers, sales and purchase orders, on the stand-in database.</summary>
+Public Class OrderTests
+
+    ''' <summary>A user row, as the lock messages name its holder; returns its ID.</summary>
+    Private Shared Function AddUser(ByVal typConnection As clsConnectionVars, ByVal sUsername As String, ByVal sName As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES (@Username, @Name)", New Hashtable From {{"@Username", sUsername}, {"@Name", sName}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>The RECORD_LOCK_TYPE parameter of sales orders (NumField1 holds eRecordLockType).</summary>
+    Private Shared Sub AddSalesOrderLockType(ByVal typConnection As clsConnectionVars)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'SALES_ORDER', 'Sales Order', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.SalesOrder)}}))
+    End Sub
+
+    <Fact>
+    Public Sub LockedRecordIsHeldUntilUnlocked()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddSalesOrderLockType(typConnection)
+        typConnection.chlHandler.UserID = AddUser(typConnection, "anna", "Anna")
+
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, 42, typConnection, "SO000042"))
+        ' Checked for a save, the lock held by this user counts as found.
+        Dim sHolder As String = ""
+        Dim sCode As String = ""
+        Assert.Equal(DBConnector.TrueFalseErrorType.True, clsRecordLock.CheckLock(eRecordLockType.SalesOrder, 42, True, typConnection, sHolder, sCode))
+        Assert.Equal("Anna", sHolder)
+        Assert.Equal("SO000042", sCode)
+
+        Assert.True(clsRecordLock.UnLockRecord(eRecordLockType.SalesOrder, 42, typConnection))
+        Assert.Equal(DBConnector.TrueFalseErrorType.False, clsRecordLock.CheckLock(eRecordLockType.SalesOrder, 42, False, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RecordLockedByAnotherUserIsRefusedAndNamesTheHolder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddSalesOrderLockType(typConnection)
+        Dim lAnnaID As Long = AddUser(typConnection, "anna", "Anna")
+        Dim lBenID As Long = AddUser(typConnection, "ben", "")
+        typConnection.chlHandler.UserID = lAnnaID
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, 7, typConnection))
+
+        typConnection.chlHandler.UserID = lBenID
+        Assert.False(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, 7, typConnection))
+        Assert.Contains("RecordLock_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.Contains("Anna", typConnection.chlHandler.GetMessageHistory())
+        ' Another user's unlock removes nothing; the lock stays with its holder.
+        Assert.False(clsRecordLock.UnLockRecord(eRecordLockType.SalesOrder, 7, typConnection))
+        Dim sHolder As String = ""
+        Assert.Equal(DBConnector.TrueFalseErrorType.True, clsRecordLock.CheckLock(eRecordLockType.SalesOrder, 7, False, typConnection, sHolder))
+        Assert.Equal("Anna", sHolder)
+        ' A different record of the same type is free.
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, 8, typConnection))
+    End Sub
+
+    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, digits and starting number.</summary>
+    Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String, ByVal iDigits As Integer, ByVal iStart As Integer)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', @Digits, @Start)",
+                                                       New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}, {"@Digits", iDigits}, {"@Start", iStart}}))
+    End Sub
+
+    ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an order's address calls no geocoder.</summary>
+    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
+                                                       New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Return typConnection
+    End Function
+
+    ''' <summary>A SALES_ORDER_PHYSICAL_STATUS parameter (NumField1 holds eSalesOrdPhysicalStatus); returns its ID.</summary>
+    Private Shared Function AddSalesOrderStatus(ByVal typConnection As clsConnectionVars, ByVal eStatus As eSalesOrdPhysicalStatus) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SALES_ORDER_PHYSICAL_STATUS', @Code, @Code, @Status)", New Hashtable From {{"@Code", eStatus.ToString()}, {"@Status", CInt(eStatus)}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A sales order header of customer 12; returns its ID.</summary>
+    Private Shared Function AddSalesOrder(ByVal typConnection As clsConnectionVars, ByVal sOrderNo As String, ByVal lStatusID As Long) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [OrderDate], [CustomerID], [CustomerReference], [OperationalStatusID], [TotalAmount]) VALUES (@OrderNo, '00', @OrderDate, 12, 'PO-778', @StatusID, 150.5)",
+                                                       New Hashtable From {{"@OrderNo", sOrderNo}, {"@OrderDate", New Date(2026, 3, 2)}, {"@StatusID", lStatusID}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    <Fact>
+    Public Sub SalesOrderIsFoundByNumberAndItsCustomerReferenceCountsAsUsed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        Dim lOrderID As Long = AddSalesOrder(typConnection, "SO000007", lEnteredID)
+
+        Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrder(" WHERE [OrderNo] = 'SO000007'", typConnection, True)
+
+        Assert.Equal(lOrderID, typRead.ID)
+        Assert.Equal(lEnteredID, typRead.OperationalStatusID)
+        Assert.Equal(New Date(2026, 3, 2), typRead.OrderDate)
+        Assert.Equal("PO-778", typRead.CustomerReference)
+        Assert.Equal(150.5, typRead.TotalAmount)
+        Assert.Equal(lOrderID, clsSalesOrder.GetSalesOrder(lOrderID, typConnection, True).ID)
+        ' The customer's reference is taken, except by the order that holds it and for other customers.
+        Assert.True(clsSalesOrder.IsExist_CustomerReference("PO-778", typConnection, 12))
+        Assert.False(clsSalesOrder.IsExist_CustomerReference("PO-778", typConnection, 12, lOrderID))
+        Assert.False(clsSalesOrder.IsExist_CustomerReference("PO-778", typConnection, 13))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ForecastSalesOrderLeavesItsCustomerReferenceFree()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lForecastID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Forecast)
+        AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        AddSalesOrder(typConnection, "SO000008", lForecastID)
+
+        Assert.False(clsSalesOrder.IsExist_CustomerReference("PO-778", typConnection, 12))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A sundry purchase request of one line, its receiver at a new address.</summary>
+    Private Shared Function NewSundryRequest() As cls_PurchaseRequest
+        Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True,
+                                                        .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
+        typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
+        Return typRequest
+    End Function
+
+    <Fact>
+    Public Sub SavedPurchaseRequestIsNumberedAndFoundAgainWithItsLines()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
+        Dim typRequest As cls_PurchaseRequest = NewSundryRequest()
+
+        Dim sRequestNo As String = clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection)
+        Dim typRead As cls_PurchaseRequest = clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection)
+        Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [PurchaseRequestID], [ProductDesc], [SOHQtyRequested], [SOHQtyApproved] FROM [PurchaseRequestLine]")
+
+        Assert.Equal("PR000001", sRequestNo)
+        Assert.Equal("PR000001", typRead.RequestNo)
+        Assert.Equal("Workshop gloves", typRead.Reference)
+        Assert.Equal(New Date(2026, 5, 4), typRead.RequestDate)
+        Assert.Equal("Hilltop", typRead.ReceiverAddress.Suburb)
+        Assert.Equal(1, dtsLines.Tables(0).Rows.Count)
+        Assert.Equal(typRequest.ID, CLng(dtsLines.Tables(0).Rows(0)("PurchaseRequestID")))
+        ' A sundry line has no unit of measure: its stock quantities are the quantities entered.
+        Assert.Equal(12D, CDec(dtsLines.Tables(0).Rows(0)("SOHQtyRequested")))
+        Assert.Equal(10D, CDec(dtsLines.Tables(0).Rows(0)("SOHQtyApproved")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub NextDocumentNumberFollowsTheHighestNumberOfTheSameShape()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
+        ' Only numbers of the prefix and six digits count: a longer one and another prefix are passed over.
+        For Each sNo In {"PR000041", "PR9999999", "PX000500", "PR00A900"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseRequest] ([RequestNo]) VALUES (@No)", New Hashtable From {{"@No", sNo}}))
+        Next
+
+        Assert.Equal("PR000042", clsPurchaseRequest.InsertPurchaseRequest(NewSundryRequest(), typConnection))
+        Assert.Equal("PR000043", clsPurchaseRequest.InsertPurchaseRequest(NewSundryRequest(), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRequestWithoutLinesIsNotSaved()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
+        Dim typRequest As cls_PurchaseRequest = NewSundryRequest()
+        typRequest.PurchaseRequestLines = Nothing
+
+        Assert.Equal("", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        ' The header written before the lines is rolled back with them.
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [PurchaseRequest]").Tables(0).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrdersOfASupplierAreListedAndFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstIDs As New List(Of Long)
+        For Each kv In {New KeyValuePair(Of String, Long)("PO000100", 5), New KeyValuePair(Of String, Long)("PO000101", 6), New KeyValuePair(Of String, Long)("PO000102", 5)}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo], [BackOrderNo], [SupplierID], [SupplierName], [Reference], [OrderDate], [TotalAmount]) VALUES (@OrderNo, '00', @SupplierID, 'Acme Supplies', 'Q-2231', @OrderDate, 99.95)",
+                                                           New Hashtable From {{"@OrderNo", kv.Key}, {"@SupplierID", kv.Value}, {"@OrderDate", New Date(2026, 6, 1)}}))
+            lstIDs.Add(typConnection.dbcConnector.Identity)
+        Next
+
+        Dim lstOrders As List(Of cls_PurchaseOrder) = clsPurchaseOrder.GetPurchaseOrderList(" WHERE [SupplierID] = 5 ORDER BY [OrderNo]", typConnection)
+        Dim typRead As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrder(lstIDs(1), typConnection, True)
+
+        Assert.Equal({"PO000100", "PO000102"}, lstOrders.Select(Function(o) o.OrderNo).ToArray())
+        Assert.Equal(lstIDs(2), lstOrders(1).ID)
+        Assert.Equal("PO000101", typRead.OrderNo)
+        Assert.Equal(6L, typRead.SupplierID)
+        Assert.Equal("Q-2231", typRead.Reference)
+        Assert.Equal(New Date(2026, 6, 1), typRead.OrderDate)
+        Assert.Equal(99.95, typRead.TotalAmount, 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StockOrdersAssignedToAUserAreFoundUntilUnassigned()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lUserID As Long = AddUser(typConnection, "carl", "Carl")
+        Dim lstIDs As New List(Of Long)
+        For Each sOrderNo In {"ST000001", "ST000002", "ST000003"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [StockOrder] ([OrderNo], [BackOrderNo], [PrincipalName], [Reference]) VALUES (@OrderNo, '00', 'Northwind', 'Inbound')", New Hashtable From {{"@OrderNo", sOrderNo}}))
+            lstIDs.Add(typConnection.dbcConnector.Identity)
+        Next
+
+        Assert.True(clsStockOrder.AssignOrder(New List(Of Long) From {lstIDs(0), lstIDs(2)}, lUserID, typConnection))
+        Dim lstAssigned As List(Of cls_StockOrder) = clsStockOrder.GetStockOrderList(" WHERE [AssignedToID] = " & lUserID & " ORDER BY [OrderNo]", typConnection, True)
+
+        Assert.Equal({"ST000001", "ST000003"}, lstAssigned.Select(Function(o) o.OrderNo).ToArray())
+        Assert.Equal("Northwind", lstAssigned(0).PrincipalName)
+        Assert.True(lstAssigned(0).LastUpdated > Date.MinValue)
+        Assert.True(clsStockOrder.UnAssignOrder(lstIDs(0), typConnection))
+        Assert.Equal(0L, clsStockOrder.GetStockOrder(lstIDs(0), typConnection, True).AssignedToID)
+        Assert.Equal(lstIDs(2), clsStockOrder.GetStockOrderList(" WHERE [AssignedToID] = " & lUserID, typConnection, True).Single().ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

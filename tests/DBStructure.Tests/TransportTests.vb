@@ -1,0 +1,168 @@
+''' <summary>Transport (TMS): depots, areas, charge zones, consignments, manifests, fleet and drivers, on the stand-in database.</summary>
+Public Class TransportTests
+
+    ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so no test calls the geocoder.</summary>
+    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
+        Dim colParameters As New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)", colParameters))
+        Return typConnection
+    End Function
+
+    <Fact>
+    Public Sub SavedDepotIsFoundWithItsAddress()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim typDepot As New cls_TMS_Depot With {.Code = "SYD", .Name = "Sydney depot", .ContactPerson = "Jo"}
+        typDepot.Address = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}
+
+        Assert.True(clsTMS_Depot.InsertTMS_Depot(typDepot, typConnection))
+        Dim lDepotID As Long = typConnection.dbcConnector.Identity
+        Dim typRead As cls_TMS_Depot = clsTMS_Depot.GetTMS_Depot(lDepotID, typConnection)
+
+        Assert.Equal("Sydney depot", typRead.Name)
+        Assert.Equal("Botany", typRead.Address.Suburb)
+        Assert.True(clsTMS_Depot.IsExist_TMS_Depot("SYD", typConnection))
+        Assert.False(clsTMS_Depot.IsExist_TMS_Depot("SYD", typConnection, lDepotID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The AUTO_NUMBER parameter that numbers consignments: table, column, prefix, digits and starting number.</summary>
+    Private Shared Sub SeedConsignmentNumbering(ByVal typConnection As clsConnectionVars)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CONSIGNMENT', 'Consignment', 'TMS_Consignment', 'Consignment_Number', 'CN', '', 6, 1)"))
+    End Sub
+
+    <Fact>
+    Public Sub SavedConsignmentGetsANumberAndIsFoundAgain()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        SeedConsignmentNumbering(typConnection)
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .Instructions = "Leave at dock 3"}
+        typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
+        typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}
+        typConsignment.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}
+
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
+        Dim typRead As cls_TMS_Consignment = clsConsignment.GetConsignment(typConsignment.ID, typConnection)
+
+        Assert.True(typConsignment.ID > 0)
+        Assert.Equal("CN000001", typConsignment.Consignment_Number)
+        Assert.Equal(typConsignment.Consignment_Number, typRead.Consignment_Number)
+        Assert.Equal("Bolt Traders", typRead.ReceiverName)
+        Assert.Equal("Shelbyville", typRead.ReceiverAddress.Suburb)
+        Dim typLines As cls_TMS_ConsignmentLine() = clsConsignmentLine.GetConsignmentLines(typConsignment.ID, typConnection)
+        Assert.Equal("Cartons", Assert.Single(typLines).Description)
+        Assert.Equal(120.5D, typLines(0).Weight)
+        Assert.Equal(typConsignment.ID, clsConsignment.FindFirstConsignment(typConsignment.Consignment_Number, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestNumberTellsLinehaulFromLocal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')"))
+        Dim lSydneyID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')"))
+        Dim lMelbourneID As Long = dbc.Identity
+
+        Dim typLinehaul As New cls_TMS_Manifest With {.FromDepotID = lSydneyID, .ToDepotID = lMelbourneID, .FromLocationType = e_LocationType.Depot, .ToLocationType = e_LocationType.Depot, .Note = "Overnight"}
+        clsTMS_Manifest.PopulateFromDepot(typLinehaul, typConnection)
+        Assert.True(clsTMS_Manifest.InsertTMS_Manifest(typLinehaul, typConnection))
+        Dim typLocal As New cls_TMS_Manifest With {.FromDepotID = lSydneyID, .ToDepotID = lSydneyID, .FromLocationType = e_LocationType.Depot, .ToLocationType = e_LocationType.Depot}
+        clsTMS_Manifest.PopulateFromDepot(typLocal, typConnection)
+        Assert.True(clsTMS_Manifest.InsertTMS_Manifest(typLocal, typConnection))
+
+        Dim typRead As cls_TMS_Manifest = clsTMS_Manifest.GetTMS_Manifest(typLinehaul.ID, typConnection)
+        Assert.Equal("S00001", typRead.ManifestNumber)
+        Assert.Equal("MEL", typRead._ToDepotCode)
+        Assert.Equal("Overnight", typRead.Note)
+        Assert.Equal("SL00001", clsTMS_Manifest.GetTMS_Manifest(typLocal.ID, typConnection, True).ManifestNumber)
+        Assert.True(clsTMS_Manifest.GetTMS_ManifestExists("S00001", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FleetOdometerFollowsOnlyConfirmedReadings()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'FLEET', 'Fleet', 'Fleet', 'FleetNo', 'T', '', 3, 1)"))
+        ' Reading types keep their number in Description; 1 is a reading taken by hand.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('ODOMETER_READ_TYPE', 'MANUAL', '1')"))
+        Dim lManualID As Long = typConnection.dbcConnector.Identity
+        Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
+
+        Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
+        Assert.Equal("T001", typFleet.FleetNo)
+        ' A later reading that goes forward is confirmed and moves the fleet's odometer on.
+        Assert.True(clsOdometerReading.InsertTMS_OdometerReading(New cls_TMS_OdometerReading With {.FleetID = typFleet.ID, .ReadDate = Today.AddDays(3), .IndicatedOdomKms = 1600, .ActualOdomKms = 1600, .TypeID = lManualID}, typConnection))
+        ' One between them that reads higher than the later one is kept unconfirmed and moves nothing.
+        Assert.True(clsOdometerReading.InsertTMS_OdometerReading(New cls_TMS_OdometerReading With {.FleetID = typFleet.ID, .ReadDate = Today.AddDays(1), .IndicatedOdomKms = 2500, .ActualOdomKms = 2500, .TypeID = lManualID}, typConnection))
+
+        Dim typRead As cls_Fleet = clsFleet.GetFleet(typFleet.ID, typConnection)
+        Assert.Equal("ABC123", typRead.RegistrationNo)
+        Assert.Equal(1600L, typRead.OdometerActual)
+        Assert.Equal(200, typRead.AverageKM)
+        Assert.Equal(DBConnector.YesNoType.No, clsOdometerReading.GetTMS_OdometerReading(" WHERE [ActualOdomKms] = 2500", typConnection).Confirmed)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ChargeZoneComesFromTheDepotsBeforeTheAreas()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')"))
+        Dim lSydneyID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')"))
+        Dim lMelbourneID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('DELIVERY_ZONE', 'METRO', 'Metropolitan')"))
+        Dim lMetroID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('DELIVERY_ZONE', 'COUNTRY', 'Country')"))
+        Dim lCountryID As Long = dbc.Identity
+
+        Dim typFromArea As New cls_PickupDeliveryArea With {.Code = "SYDM", .Description = "Sydney metro", .DepotID = lSydneyID, .DeliveryZoneID = lMetroID}
+        Assert.True(clsPickupDeliveryArea.InsertPickupDeliveryArea(typFromArea, typConnection))
+        Dim typToArea As New cls_PickupDeliveryArea With {.Code = "MELC", .Description = "Victoria country", .DepotID = lMelbourneID, .DeliveryZoneID = lCountryID}
+        Assert.True(clsPickupDeliveryArea.InsertPickupDeliveryArea(typToArea, typConnection))
+        Assert.True(clsChargeZone.InsertChargeZone(New cls_ChargeZone With {.Code = "MC", .Description = "Metro to country", .FromDeliveryZoneID = lMetroID, .ToDeliveryZoneID = lCountryID}, typConnection))
+        Dim lAreaZoneID As Long = dbc.Identity
+        Assert.True(clsChargeZone.InsertChargeZone(New cls_ChargeZone With {.Code = "SM", .Description = "Sydney to Melbourne", .FromDepotID = lSydneyID, .ToDepotID = lMelbourneID}, typConnection))
+        Dim lDepotZoneID As Long = dbc.Identity
+
+        ' Without depots the zone comes from the areas' delivery zones.
+        Dim typConsignment As New cls_TMS_Consignment With {.SenderAreaID = typFromArea.ID, .ReceiverAreaID = typToArea.ID}
+        Assert.Equal(lAreaZoneID, clsConsignment.SetChargeZone(typConsignment, typConnection).ID)
+        Assert.Equal("MC", typConsignment._ChargeZoneCode)
+        ' With the areas' depots, the depot pair's zone wins.
+        typConsignment.PickupDepotID = clsTMS_Depot.GetDepotIDFromPickupDeliveryArea(typFromArea.ID, typConnection)
+        typConsignment.DeliveryDepotID = clsTMS_Depot.GetDepotIDFromPickupDeliveryArea(typToArea.ID, typConnection)
+        Assert.Equal(lMelbourneID, typConsignment.DeliveryDepotID)
+        Assert.Equal(lDepotZoneID, clsConsignment.SetChargeZone(typConsignment, typConnection).ID)
+        Assert.Equal(lDepotZoneID, typConsignment.ChargeZoneID)
+        Assert.Equal("Victoria country", clsPickupDeliveryArea.GetPickupDeliveryArea(typToArea.ID, typConnection).Description)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SavedDriverIsFoundByEmployeeNumberAndCategory()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        ' A driver category whose FlagField1 marks casual drivers.
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('DRIVER_CATEGORY', 'CAS', 'Casual', 1)"))
+        Dim lCasualID As Long = dbc.Identity
+        Dim typDriver As New cls_TMS_Driver With {.EmployeeNo = "E042", .Name = "Sam Jones", .FirstName = "Sam", .Surname = "Jones", .CategoryID = lCasualID}
+        typDriver.Address = New cls_Address With {.Address = "7 Depot Lane", .Suburb = "Granville", .Postcode = "2142"}
+
+        Assert.True(clsDriver.InsertDriver(typDriver, typConnection))
+        Assert.True(clsDriver.InsertDriver(New cls_TMS_Driver With {.EmployeeNo = "E043", .Name = "Kim Lee"}, typConnection))
+        Dim typRead As cls_TMS_Driver = clsDriver.GetTMS_Driver(typDriver.ID, typConnection)
+
+        Assert.Equal("Sam Jones", typRead.Name)
+        Assert.Equal("Granville", typRead.Address.Suburb)
+        Assert.True(clsDriver.IsExist_Driver("E042", typConnection))
+        Assert.False(clsDriver.IsExist_Driver("E042", typConnection, typDriver.ID))
+        Assert.True(clsDriver.IsDriverCasual(typDriver.ID, typConnection))
+        Assert.False(clsDriver.IsDriverCasual(clsDriver.GetTMS_Driver(" WHERE [EmployeeNo] = 'E043'", typConnection).ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

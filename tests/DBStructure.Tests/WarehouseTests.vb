@@ -1,0 +1,207 @@
+''' <summary>WMS jobs on the stand-in database: warehouses, bin locations, units of measure, products and stock.</summary>
+Public Class WarehouseTests
+
+    ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so no test calls the geocoder.</summary>
+    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
+        Dim colParameters As New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)", colParameters))
+        Return typConnection
+    End Function
+
+    <Fact>
+    Public Sub InsertedWarehouseIsReadBackWithItsAddressAndItsCodeIsTaken()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim typWarehouse As New cls_WMS_Warehouse With {.Code = "MAIN", .Description = "Main warehouse", .ContactPerson = "Pat", .SingleBinProduct = 1}
+        typWarehouse.Address.Address = "5 Dock Road"
+        typWarehouse.Address.Suburb = "Botany"
+        typWarehouse.Address.Postcode = "2019"
+
+        Assert.True(clsWarehouse.InsertWarehouse(typWarehouse, typConnection))
+        Dim lWarehouseID As Long = clsWarehouse.GetWarehouse(typConnection, " WHERE [Code] = 'MAIN'", True).ID
+        Dim typRead As cls_WMS_Warehouse = clsWarehouse.GetWarehouse(typConnection, lWarehouseID)
+
+        Assert.True(lWarehouseID > 0)
+        Assert.Equal("Main warehouse", typRead.Description)
+        Assert.Equal("Pat", typRead.ContactPerson)
+        Assert.Equal("Botany", typRead.Address.Suburb)
+        Assert.True(clsWarehouse.IsWarehouseSingleBin(lWarehouseID, typConnection))
+        Assert.True(clsWarehouse.IsExist_Warehouse("MAIN", typConnection))
+        Assert.False(clsWarehouse.IsExist_Warehouse("MAIN", typConnection, lWarehouseID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DefaultBinLocationIsSavedInTheWarehousesDefaultAreaAndFoundByCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWarehouseID, lAreaID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH2', 'Second warehouse')"))
+            lWarehouseID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_WHArea] ([WarehouseID], [AreaCode], [Description], [Active]) VALUES (@WarehouseID, 'DEFAULT', 'Default area', 1)", New Hashtable From {{"@WarehouseID", lWarehouseID}}))
+            lAreaID = .Identity
+        End With
+
+        Assert.True(clsBinLocation.SaveDefaultLocation(New cls_WMS_Warehouse With {.Code = "WH2"}, typConnection))
+        Dim typBin As cls_WMS_BinLocation = clsBinLocation.GetWMS_BinLocation(" WHERE [Code] = 'DEFAULT' AND [WarehouseID] = " & lWarehouseID, typConnection)
+
+        Assert.True(typBin.ID > 0)
+        Assert.Equal("Second warehouse", typBin.Description)
+        Assert.Equal(lAreaID, typBin.WHAreaID)
+        Assert.Equal(99, typBin.Aisle)
+        Assert.Equal(typBin.ID, clsBinLocation.GetWMS_BinLocation(typBin.ID, typConnection).ID)
+        Assert.True(clsBinLocation.IsExist_BinLocation("DEFAULT", lWarehouseID, typConnection))
+        Assert.False(clsBinLocation.IsExist_BinLocation("DEFAULT", lWarehouseID, typConnection, typBin.ID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Seeds the UNIT_OF_MEASURE rows EACH and CTN and a product's units: 1 each, 12 to a carton. Returns {each, carton} Param IDs.</summary>
+    Private Shared Function SeedEachAndCarton(typConnection As clsConnectionVars, lProductID As Long) As Long()
+        Dim lUnits(1) As Long
+        With typConnection.dbcConnector
+            For nUnit As Integer = 0 To 1
+                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('UNIT_OF_MEASURE', @Code, @Code)", New Hashtable From {{"@Code", {"EACH", "CTN"}(nUnit)}}))
+                lUnits(nUnit) = .Identity
+                Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, @Qty)", New Hashtable From {{"@ProductID", lProductID}, {"@UOMID", lUnits(nUnit)}, {"@Qty", {1, 12}(nUnit)}}))
+            Next
+        End With
+        Return lUnits
+    End Function
+
+    <Fact>
+    Public Sub QuantitiesConvertBetweenAProductsUnitsThroughStockOnHandUnits()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lUnits() As Long = SeedEachAndCarton(typConnection, 7)
+        Dim lCartonRowID As Long = typConnection.dbcConnector.Identity
+
+        Assert.Equal(36D, clsUnitOfMeasure.GetStockOnHandUOMQty(7, lUnits(1), 3D, typConnection))
+        Assert.Equal(24D, clsUnitOfMeasure.GetStockOnHandUOMQty(lCartonRowID, 2D, typConnection))
+        Assert.Equal(3D, clsUnitOfMeasure.GetFromStockOnHandUOMQty(7, lUnits(1), 36D, typConnection))
+        Assert.Equal(2D, clsUnitOfMeasure.GetUnitOfMeasureQty(lUnits(0), lUnits(1), 7, 24D, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AUnitTheProductLacksConvertsToZeroAndTellsTheUser()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lUnits() As Long = SeedEachAndCarton(typConnection, 7)
+
+        Assert.Equal(0D, clsUnitOfMeasure.GetStockOnHandUOMQty(8, lUnits(1), 3D, typConnection))
+        Assert.Contains("UnitOfMeasure_1", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InsertedProductIsFoundByCodeWithItsUnitsOfMeasure()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lUnits() As Long = SeedEachAndCarton(typConnection, 0)
+        Dim typProduct As New cls_Product With {.Code = "WIDGET", .LongDescription = "Blue widget", .ShortDescription = "Widget", .SOH_UOMID = lUnits(0), .Sales_UOMID = lUnits(1)}
+        typProduct.AlternateUnitOfMeasures = {New cls_ProdAltUOM With {.UOMID = lUnits(1), .ConversionQty = 12, .Active = DBConnector.YesNoType.Yes}}
+
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+        Dim typRead As cls_Product = clsProduct.GetProduct(typConnection, typProduct.ID)
+
+        Assert.True(typProduct.ID > 0)
+        Assert.Equal(typProduct.ID, clsProduct.GetProductID("WIDGET", 0, typConnection))
+        Assert.True(clsProduct.IsExistProduct("WIDGET", 0, typConnection))
+        Assert.False(clsProduct.IsExistProduct("WIDGET", 0, typConnection, typProduct.ID))
+        Assert.Equal("Blue widget", typRead.LongDescription)
+        Assert.Equal("EACH", typRead._SOH_UOM_Code)
+        Assert.Equal("CTN", typRead._Sales_UOM_Code)
+        Assert.Equal(60D, clsUnitOfMeasure.GetStockOnHandUOMQty(typProduct.ID, lUnits(1), 5D, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StockAdjustmentIsNumberedAndRaisesTheBinsStockOnHand()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWarehouseID, lBinID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH3', 'Third warehouse')"))
+            lWarehouseID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (@WarehouseID, 'A-01', 'Aisle A')", New Hashtable From {{"@WarehouseID", lWarehouseID}}))
+            lBinID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_ADJUSTMENT', 'Stock adjustments', 'WMS_StockAdjustment', 'AdjustmentNo', 'SA', '', 5, 1)"))
+        End With
+        Dim typProduct As New cls_Product With {.Code = "BOLT", .LongDescription = "Bolt"}
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @Date, 2.5)", New Hashtable From {{"@ProductID", typProduct.ID}, {"@Date", Today.AddDays(-1)}}))
+        Dim typTransaction As New cls_WMS_StockTransaction With {.ProductID = typProduct.ID, .WarehouseID = lWarehouseID, .BinLocationID = lBinID,
+            .Qty = 10, .TransactionQty = 10, .TransactionType = StockTransType.STOCKADJUST, .DocumentDate = Today, .TransactionDate = Now, .Reference = "Count fix"}
+
+        Assert.True(clsStockAdjustment.SaveStockAdjustment({typTransaction}, typConnection))
+        Dim typAdjustment As cls_WMS_StockAdjustment = clsStockAdjustment.GetWMS_StockAdjustment(typTransaction.ReferenceID, typConnection)
+
+        Assert.True(typAdjustment.ID > 0)
+        Assert.Equal("SA00001", typAdjustment.AdjustmentNo)
+        Assert.Equal(typProduct.ID, typAdjustment.ProductID)
+        Assert.Equal(10D, clsStockAdjustment.GetProductSOHQty(0, typProduct.ID, lWarehouseID, typConnection))
+        Assert.Equal("1", typConnection.dbcConnector.GetDataSet("SELECT [IsProcessed] FROM [WMS_StockTransaction] WHERE [ID] = " & typTransaction.ID).Tables(0).Rows(0)(0).ToString())
+        Assert.Equal(2.5, clsStockAdjustmentLine.GetWMS_StockAdjustmentLine(" WHERE [StockAdjustmentID] = " & typAdjustment.ID, typConnection).ProductCost)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A warehouse with bins A-01 and B-01, a product counted in each (ProdAltUOM row with ConversionQty 1) and 10 of it in A-01. Returns {warehouse, bin A, bin B, product, unit row}.</summary>
+    Private Shared Function SeedTenInBinA(typConnection As clsConnectionVars) As Long()
+        Dim lIDs(4) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH4', 'Fourth warehouse')"))
+            lIDs(0) = .Identity
+            For nBin As Integer = 1 To 2
+                Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (@WarehouseID, @Code, @Code)", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@Code", {"A-01", "B-01"}(nBin - 1)}}))
+                lIDs(nBin) = .Identity
+            Next
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('NUT', 'Nut')"))
+            lIDs(3) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('UNIT_OF_MEASURE', 'EACH', 'Each')"))
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 1)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@UOMID", .Identity}}))
+            lIDs(4) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 10)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatch] ([ProductID], [WarehouseID], [SOHQty]) VALUES (@ProductID, @WarehouseID, 10)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@WarehouseID", lIDs(0)}}))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty]) VALUES (@ProductID, @WarehouseID, 10)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@WarehouseID", lIDs(0)}}))
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_MOVEMENT', 'Stock movements', 'StockMovement', 'StockMovementNo', 'SM', '', 5, 1)"))
+        End With
+        Return lIDs
+    End Function
+
+    ''' <summary>A completed movement of dQty from bin A to bin B of the seeded warehouse.</summary>
+    Private Shared Function MovementFromAToB(lIDs() As Long, dQty As Double) As cls_StockMovement
+        Dim typLine As New cls_StockMovementLine With {.ProductID = lIDs(3), .UOMID = lIDs(4), .TransferQty = dQty}
+        typLine.BatchDetailLines.Add(New cls_StockMovementBatchDetail With {.TransferQty = dQty, ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2)})
+        Return New cls_StockMovement With {.FromWarehouseID = lIDs(0), .ToWarehouseID = lIDs(0), .StockMovementDate = Today, .Reference = "Replenish", .StockMovementLines = {typLine}}
+    End Function
+
+    Private Shared Function BinStock(typConnection As clsConnectionVars, lBinID As Long) As Decimal
+        Return CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lBinID).Tables(0).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub CompletedStockMovementTakesStockFromOneBinToAnother()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        Dim typMovement As cls_StockMovement = MovementFromAToB(lIDs, 4)
+
+        Assert.True(clsStockMovement.InsertStockMovement(typMovement, True, True, typConnection))
+        Dim typRead As cls_StockMovement = clsStockMovement.GetStockMovement(typMovement.ID, typConnection)
+
+        Assert.Equal("SM00001", typRead.StockMovementNo)
+        Assert.Equal("Replenish", typRead.Reference)
+        Assert.Equal(6D, BinStock(typConnection, lIDs(1)))
+        Assert.Equal(4D, BinStock(typConnection, lIDs(2)))
+        Assert.Equal(10D, clsStockAdjustment.GetProductSOHQty(0, lIDs(3), lIDs(0), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub MovingMoreThanTheBinHoldsIsRefusedAndUndone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+
+        Assert.False(clsStockMovement.InsertStockMovement(MovementFromAToB(lIDs, 12), True, True, typConnection))
+
+        Assert.Contains("StockMovement_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(10D, BinStock(typConnection, lIDs(1)))
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockMovement]").Tables(0).Rows.Count)
+    End Sub
+
+End Class
