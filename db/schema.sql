@@ -1512,7 +1512,8 @@ CREATE TABLE [TMS_ConsignmentPlanning] (
     [OutActualFlag] INT NOT NULL DEFAULT 0,
     [LastMovementDate] DATETIME NULL,
     [CNItemLineID] INT NOT NULL DEFAULT 0,
-    [ActualArrivalTime] DATETIME NULL
+    [ActualArrivalTime] DATETIME NULL,
+    [RemovedFromActiveManifestFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [TMS_ManifestLine] (
@@ -1749,7 +1750,17 @@ CREATE TABLE [WMS_SupplierProduct] (
     [SupplierID] INT NOT NULL DEFAULT 0,
     [UOMID] INT NOT NULL DEFAULT 0,
     [Barcode] NVARCHAR(50) NULL,
-    [Active] INT NOT NULL DEFAULT 1
+    [Active] INT NOT NULL DEFAULT 1,
+    [CurrentPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CurrentDate] DATETIME NULL,
+    [CurCurrencyID] INT NOT NULL DEFAULT 0,
+    [PreviousPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PreviousDate] DATETIME NULL,
+    [PrevCurrencyID] INT NOT NULL DEFAULT 0,
+    [Ranking] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [MinOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [POSGroup] (
@@ -2026,6 +2037,7 @@ CREATE TABLE [Product] (
     [LastPackagingCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [LastProductionDate] DATETIME NULL,
     [LastLandedCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastSupplierID] INT NOT NULL DEFAULT 0,
     [FormulaID] INT NOT NULL DEFAULT 0,
     [CustomerID] INT NOT NULL DEFAULT 0,
     [AlwaysPackaged] INT NOT NULL DEFAULT 0,
@@ -2532,6 +2544,8 @@ CREATE TABLE [WMS_ProdWH] (
     [InTransitQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
     [LeadTime] INT NOT NULL DEFAULT 0,
+    [FcstMFGCommittedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FcstMfgOnOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [MFGCommittedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [MFGOnOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [MaxStockLevel] DECIMAL(18,6) NOT NULL DEFAULT 0,
@@ -3124,4 +3138,865 @@ CREATE TABLE [StockOrder] (
     [PickupDate] DATETIME NULL,
     [ExternalInvoiceStatus] NVARCHAR(255) NULL
 )
+GO
+-- Sales order lines: the product, quantities (entered and in stock units, SOHQuantity the committed one), prices and tax of each line.
+CREATE TABLE [SalesOrderLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BackOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CataloguePrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ConsolidPickingSlipID] INT NOT NULL DEFAULT 0,
+    [DeliveryUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [DiscPercentage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseID] INT NOT NULL DEFAULT 0,
+    [ExciseRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseUnit] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExcludeFromSalesStats] INT NOT NULL DEFAULT 0,
+    [ExternalConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ExternalConsignmentStatus] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FinancialCredit] INT NOT NULL DEFAULT 0,
+    [HideOnReceipt] INT NOT NULL DEFAULT 0,
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [KiloPriced] INT NOT NULL DEFAULT 0,
+    [LineCompleted] INT NOT NULL DEFAULT 0,
+    [LineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineForSenderReceiverID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [LocalLineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalUnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualCost] INT NOT NULL DEFAULT 0,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [NonInventory] INT NOT NULL DEFAULT 0,
+    [OnCostFreight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OrigSalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [PricingEffectiveID] INT NOT NULL DEFAULT 0,
+    [ProductCostProvisionalFlag] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [PromoDiscValue] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PromotionPriceID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [RebateUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [SpecificGravity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SupplierCreditClaimID] INT NOT NULL DEFAULT 0,
+    [SystemPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tint] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TotalVolumeEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalVolume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalWeightEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceDiscPerc] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceInclTax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [VolumeUOMID] INT NOT NULL DEFAULT 0,
+    [VoucherID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_InvoiceHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceNo] NVARCHAR(50) NULL,
+    [DateField1] DATETIME NULL,
+    [DateField2] DATETIME NULL,
+    [DateField3] DATETIME NULL,
+    [InvoiceUpdated] INT NOT NULL DEFAULT 0,
+    [InvoicePrintedFlag] INT NOT NULL DEFAULT 0,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [TaxReported] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [InvoiceMinimum] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CancelledUserID] INT NOT NULL DEFAULT 0,
+    [CancelledDate] DATETIME NULL,
+    [CancelReasonID] INT NOT NULL DEFAULT 0,
+    [ReplacementDetailID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [InvoiceRunID] INT NOT NULL DEFAULT 0,
+    [Type_InvCred] INT NOT NULL DEFAULT 0,
+    [CreditNotesInvoiceID] INT NOT NULL DEFAULT 0,
+    [CustID] INT NOT NULL DEFAULT 0,
+    [CustCode] NVARCHAR(255) NULL,
+    [CustName] NVARCHAR(255) NULL,
+    [CustContact] NVARCHAR(255) NULL,
+    [CustAddrID] INT NOT NULL DEFAULT 0,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [SenderAddrID] INT NOT NULL DEFAULT 0,
+    [SenderCode] NVARCHAR(255) NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddrID] INT NOT NULL DEFAULT 0,
+    [ReceiverCode] NVARCHAR(255) NULL,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtras] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ConsolidateInv] INT NOT NULL DEFAULT 0,
+    [PrintingLayoutID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(4000) NULL,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [TextField6] NVARCHAR(255) NULL,
+    [TextField7] NVARCHAR(255) NULL,
+    [TextField8] NVARCHAR(255) NULL,
+    [TextField9] NVARCHAR(255) NULL,
+    [TextField10] NVARCHAR(255) NULL,
+    [TextField11] NVARCHAR(255) NULL,
+    [TextField12] NVARCHAR(255) NULL,
+    [TextField13] NVARCHAR(255) NULL,
+    [TextField14] NVARCHAR(255) NULL,
+    [TextField15] NVARCHAR(255) NULL,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField8] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField9] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField10] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [FlagField3] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_InvoiceLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceHeaderID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(4000) NULL,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [TextField6] NVARCHAR(255) NULL,
+    [TextField7] NVARCHAR(255) NULL,
+    [TextField8] NVARCHAR(255) NULL,
+    [TextField9] NVARCHAR(255) NULL,
+    [TextField10] NVARCHAR(255) NULL,
+    [TextField11] NVARCHAR(255) NULL,
+    [TextField12] NVARCHAR(255) NULL,
+    [TextField13] NVARCHAR(255) NULL,
+    [TextField14] NVARCHAR(255) NULL,
+    [TextField15] NVARCHAR(255) NULL,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField8] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField9] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField10] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [FlagField3] INT NOT NULL DEFAULT 0,
+    [DateField1] DATETIME NULL,
+    [DateField2] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_InvoiceDistribution] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceHeaderID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ForeignAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE [Stocktake] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Description] NVARCHAR(255) NULL,
+    [SnapshotNo] NVARCHAR(50) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [AreaID] INT NOT NULL DEFAULT 0,
+    [BinLocationID_From] INT NOT NULL DEFAULT 0,
+    [BinLocationID_To] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ReportGroupID] INT NOT NULL DEFAULT 0,
+    [StocktakeStatusID] INT NOT NULL DEFAULT 0,
+    [Printed] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [OnlyOwnStock] INT NOT NULL DEFAULT 0,
+    [NoTransUntilDate] DATETIME NULL,
+    [EndOfMonthFlag] INT NOT NULL DEFAULT 0,
+    [ExcludeAlreadyCounted] INT NOT NULL DEFAULT 0,
+    [AisleFrom] INT NOT NULL DEFAULT 0,
+    [AisleTo] INT NOT NULL DEFAULT 0,
+    [ExcludeFinishedStock] INT NOT NULL DEFAULT 0,
+    [CycleCountID] INT NOT NULL DEFAULT 0,
+    [GradedStockCountEnum] INT NOT NULL DEFAULT 0,
+    [IsFullWarehouseStocktake] INT NOT NULL DEFAULT 0,
+    [IsFullWarehouseByPrincipal] INT NOT NULL DEFAULT 0,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [ZeroStockFlag] INT NOT NULL DEFAULT 0,
+    [ZeroStockSinceDate] DATETIME NULL
+)
+GO
+
+CREATE TABLE [StocktakeLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StocktakeID] INT NOT NULL DEFAULT 0,
+    [WHBatchBinID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(50) NOT NULL DEFAULT '',
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CountQty] DECIMAL(18,6) NULL,
+    [ReservedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PageNo] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PreCounted] INT NOT NULL DEFAULT 0,
+    [WIPQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [LineNotes] NVARCHAR(MAX) NULL,
+    [ManualReason] NVARCHAR(MAX) NULL
+)
+GO
+
+CREATE TABLE [StocktakeLineCount] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StocktakeID] INT NOT NULL DEFAULT 0,
+    [StocktakeLineID] INT NOT NULL DEFAULT 0,
+    [CountQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [EnteredQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL
+)
+GO
+
+CREATE TABLE [StocktakeProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StocktakeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE [WMS_Package] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PalletNo] NVARCHAR(50) NULL,
+    [IsDespatched] INT NOT NULL DEFAULT 0,
+    [IsReserved] INT NOT NULL DEFAULT 0,
+    [InStocktake] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE [FML_BatchCard] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchNumber] NVARCHAR(20) NULL, [FormulaID] INT NULL, [ProcedureID] INT NULL, [FMWorkCentreID] INT NULL,
+    [EnteredDate] DATETIME NULL, [EnteredByID] INT NULL, [ScheduledDate] DATETIME NULL, [ScheduledEndDate] DATETIME NULL,
+    [Quantity] FLOAT NULL, [UOMID] INT NULL, [Labelling] NVARCHAR(MAX) NULL, [Packaging] NVARCHAR(MAX) NULL, [Notes] NVARCHAR(MAX) NULL,
+    [Active] INT NULL, [LastUpdated] DATETIME NULL, [LastUserID] INT NULL, [StartBatchTime] DATETIME NULL, [FinishBatchTime] DATETIME NULL,
+    [Hours] FLOAT NULL, [OverheadHours] FLOAT NULL, [PercYield] FLOAT NULL, [ConformFlag] INT NULL, [QCSpecGravity] FLOAT NULL,
+    [QCDateTested] DATETIME NULL, [StatusID] INT NULL, [PrintVersion] INT NULL, [CompletedPrintFlag] INT NULL, [CompletionDate] DATETIME NULL,
+    [TestedByID] INT NULL, [ReviewedByID] INT NULL, [IssuedDate] DATETIME NULL, [WarehouseID] INT NULL, [MasterBatchID] INT NULL,
+    [QtyCompleted] DECIMAL(18,4) NULL, [ProductID] INT NULL, [TotalLabourCost] DECIMAL(18,4) NULL, [TotalMaterialCost] DECIMAL(18,4) NULL,
+    [TotalOverheadCost] DECIMAL(18,4) NULL, [TotalPackagingCost] DECIMAL(18,4) NULL, [FormulaQty] DECIMAL(18,4) NULL,
+    [ParentBatchCardID] INT NULL, [TopMostBatchCardID] INT NULL, [ActivePickJobID] INT NULL, [PickedQty] FLOAT NULL,
+    [TargetAmount] DECIMAL(18,4) NULL, [TargetUOMID] INT NULL, [MultipleProdFlag] INT NULL, [EstDueDate] DATETIME NULL
+)
+GO
+
+CREATE TABLE [FML_BatchCardHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LogWhen] DATETIME NULL, [ActionType] INT NULL, [UserID] INT NULL, [BatchCardID] INT NULL
+)
+GO
+-- The batches (serial/batch, dates, grade, bin) a sales order line takes its stock from, in line and stock units.
+CREATE TABLE [SalesOrderBatchDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatchID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(50) NOT NULL DEFAULT '',
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [MfgDate] DATETIME NULL,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedFlag] INT NOT NULL DEFAULT 0,
+    [ScannedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+-- One row per product recently ordered, with the warehouse it was ordered from.
+CREATE TABLE [WMS_RecentOrderedProd] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE [FML_BatchPickJob] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickNumber] NVARCHAR(50) NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PickDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [PickQty] FLOAT NOT NULL DEFAULT 0,
+    [OutstandingFlag] INT NOT NULL DEFAULT 0,
+    [IssueNo] INT NOT NULL DEFAULT 0,
+    [IsReversalFlag] INT NOT NULL DEFAULT 0
+)
+GO
+-- The extra charges (freight, handling, ...: a Param ID) of a sales order, with their discount, tax and totals.
+CREATE TABLE [SalesOrderExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OnCostTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ManualOverride] INT NOT NULL DEFAULT 0
+)
+GO
+-- The packages (WMS_Package) reserved for or despatched on a sales order.
+CREATE TABLE [SalesOrderPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [CreatedAfterDespatch] INT NOT NULL DEFAULT 0
+)
+GO
+-- Pallets exchanged on a document (ReferenceTypeID an ePalletTrackingReferenceType, ReferenceID the document's ID).
+CREATE TABLE [WMS_PalletTracking] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [PalletTypeID] INT NOT NULL DEFAULT 0,
+    [PalletTransferNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [QtyIn] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyOut] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyExchange] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- Purchase order lines (clsPurchaseOrderLine), each line's batches (clsPurchaseOrderBatchDetail), lab tests,
+-- answers and extra charges; quantities in the line's unit (Qty*) and in stock units (SOHQty*).
+CREATE TABLE [PurchaseOrderLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] NVARCHAR(255) NULL,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyConfirmed] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyConfirmed] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyBackOrder] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OriginalDate] DATETIME NULL,
+    [ShippingDate] DATETIME NULL,
+    [LineStatusID] INT NOT NULL DEFAULT 0,
+    [ETADate] DATETIME NULL,
+    [PurchaseCategoryID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ManufactJobID] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OrigUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL,
+    [OrigPurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [LineExtendedCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseID] INT NOT NULL DEFAULT 0,
+    [ExciseUnit] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL,
+    [JobExtMovementID] INT NOT NULL DEFAULT 0,
+    [LocalUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalExtendedCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [PromotionPriceID] INT NOT NULL DEFAULT 0,
+    [PurchaseRequestLineID] INT NOT NULL DEFAULT 0,
+    [PromoDiscValue] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CurrentStockOnHand] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ServiceJobID] INT NOT NULL DEFAULT 0,
+    [LocalLandedUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [ImportDutyPct] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PurchaseFreightPct] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ImportDutyAmtLocal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PurchaseFreightAmtLocal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SpecialPriceFlag] INT NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountPerc] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountedUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [WarehouseStockOnHand] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderBatchDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyConfirmed] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyConfirmed] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyBackOrder] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PDAQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseOrderLabTest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [TestID] INT NOT NULL DEFAULT 0,
+    [PurchaseCategoryID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyBackOrder] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExtCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseOrderAnswer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderBatchDetailID] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [NumericAnswer] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TextAnswer] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseOrderExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargePriority] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [ManualOverride] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The purchase order statuses (NumField1 holds ePurchaseOrderStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 6)
+GO
+
+CREATE TABLE [FML_BatchCardLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NULL, [ProductID] INT NULL, [MixName] NVARCHAR(100) NULL, [StdQuantity] DECIMAL(18,4) NULL, [ActualQuantity] DECIMAL(18,4) NULL,
+    [UOMID] INT NULL, [SOHStdQuantity] DECIMAL(18,4) NULL, [SOHActualQty] DECIMAL(18,4) NULL, [SOHStdQtyCompleted] DECIMAL(18,4) NULL,
+    [IsPackaging] INT NULL, [IsPrePack] INT NULL, [Notes] NVARCHAR(MAX) NULL, [ProductCost] DECIMAL(18,4) NULL,
+    [TargetAmount] DECIMAL(18,4) NULL, [TargetUOMID] INT NULL, [Wastage] DECIMAL(18,4) NULL
+)
+GO
+
+CREATE TABLE [FML_BatchCardMaterial] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NULL, [LineType] INT NULL, [Notes] NVARCHAR(MAX) NULL, [ProductCost] DECIMAL(18,4) NULL, [ProductID] INT NULL,
+    [Quantity] FLOAT NULL, [SOHQuantity] FLOAT NULL, [UOMID] INT NULL
+)
+GO
+
+CREATE TABLE [FML_BatchCardProcLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NULL, [BlockText] NVARCHAR(MAX) NULL, [CommentID] INT NULL, [Description] NVARCHAR(MAX) NULL, [LineNumber] INT NULL,
+    [LineTypeID] INT NULL, [ProductID] INT NULL, [Quantity] FLOAT NULL
+)
+GO
+
+CREATE TABLE [FML_BatchCardPartsUsed] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NULL, [ProductID] INT NULL, [SerialBatch] NVARCHAR(50) NULL, [GradeID] INT NULL, [UOMID] INT NULL, [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL, [MixName] NVARCHAR(100) NULL, [UsedQty] DECIMAL(18,4) NULL, [PickedQty] DECIMAL(18,4) NULL, [IssueNo] INT NULL
+)
+GO
+
+CREATE TABLE [FML_BatchCardCompletion] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NULL, [ProductID] INT NULL, [WarehouseID] INT NULL, [EstimatedQty] DECIMAL(18,4) NULL, [ActualQty] DECIMAL(18,4) NULL,
+    [CompletionDate] DATETIME NULL, [GradeID] INT NULL, [IsReversed] INT NULL, [PackageDetailImportID] INT NULL, [PackageNumberID] INT NULL,
+    [ProductCost] DECIMAL(18,4) NULL, [ReverseCompletionID] INT NULL, [SerialBatch] NVARCHAR(50) NULL, [ShiftID] INT NULL, [UOMID] INT NULL,
+    [UseByDate] DATETIME NULL, [WorkCentreID] INT NULL
+)
+GO
+
+CREATE TABLE [WMS_PalletLoad] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LoadNo] NVARCHAR(20) NULL,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [NumPallets] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [isToExport] INT NOT NULL DEFAULT 0,
+    [isExported] INT NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE [WMS_PalletLoadLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PalletLoadID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CashReceiptsHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReceiptNo] NVARCHAR(255) NULL,
+    [FolioNo] NVARCHAR(255) NULL,
+    [ReceiptDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ParentFlag] INT NOT NULL DEFAULT 0,
+    [PaymentReference] NVARCHAR(255) NULL,
+    [PaymentMethodID] INT NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SettlementDiscount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsPercentageDiscount] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [DDChequeReferenceNo] NVARCHAR(255) NULL,
+    [DDChequeBank] NVARCHAR(255) NULL,
+    [DDChequeBSB_Branch] NVARCHAR(255) NULL,
+    [DDPayeeName] NVARCHAR(255) NULL,
+    [CreditCardTypeID] INT NOT NULL DEFAULT 0,
+    [CreditCardNo] NVARCHAR(255) NULL,
+    [CreditCardNameOnCard] NVARCHAR(255) NULL,
+    [CreditCardExpiryDate] DATETIME NULL,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [UnallocatedCash] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UnallocatedDiscount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UnallocatedAdjustment] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BatchReferenceNo] NVARCHAR(255) NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [AutoCalculateFlag] INT NOT NULL DEFAULT 0,
+    [VoucherID] INT NOT NULL DEFAULT 0,
+    [ProFormaInvoiceID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChangeGiven] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AfterpayOrderNo] NVARCHAR(255) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [BankDepositID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CashReceiptsLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CashReceiptsHeaderID] INT NOT NULL DEFAULT 0,
+    [DocRefTypeID] INT NOT NULL DEFAULT 0,
+    [DocRefID] INT NOT NULL DEFAULT 0,
+    [AmountPaid] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscountAllowed] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [WithholdingTaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Adjustments] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CashReceiptSubLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CashReceiptsHeaderID] INT NOT NULL DEFAULT 0,
+    [DocumentRefID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(4000) NULL
+)
+GO
+CREATE TABLE [FMS_DebtorTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TransactionTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentReferenceID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [OriginalDate] DATETIME NULL,
+    [RecordDate] DATETIME NULL,
+    [TransactionDate] DATETIME NULL,
+    [TransactionAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DueDate] DATETIME NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [OriginalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OpeningBalanceAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ClosingBalanceAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PaymentTypeID] INT NOT NULL DEFAULT 0,
+    [PaymentReferenceID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID_FullyPaid_Allocated] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL,
+    [AutoAllocation] INT NOT NULL DEFAULT 0,
+    [HideOnStatement] INT NOT NULL DEFAULT 0,
+    [ShownOnStatement] INT NOT NULL DEFAULT 0,
+    [IsReversed] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_WithholdingTax] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RefType] INT NOT NULL DEFAULT 0,
+    [RefID] INT NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [WTAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PaymentAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_PaymentAdjustments] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [AdjustmentTypeID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Additional] INT NOT NULL DEFAULT 0
+)
+GO
+-- A customer's own code and description for a product.
+CREATE TABLE [WMS_CustomerProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductCode] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ProductDescription] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+-- Senders and receivers of goods (a line may be for one of them); only what sales order lines read.
+CREATE TABLE [SenderReceiver] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Name] NVARCHAR(255) NOT NULL DEFAULT ''
+)
+GO
+CREATE TABLE [FMS_BankDeposit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DepositNo] NVARCHAR(50) NULL,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [WhenCreated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReceiptDate] DATETIME NULL,
+    [PaymentTypeID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [IsReconciled] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_BankReconciliation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FolioNo] NVARCHAR(50) NULL,
+    [ReconciliationNo] NVARCHAR(50) NULL,
+    [StatementNo] NVARCHAR(50) NULL,
+    [StatementDate] DATETIME NULL,
+    [OpeningBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ClosingBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByUserID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [OpeningDate] DATETIME NULL,
+    [BankDeposits] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BankWithdrawals] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_BankReconciliation_Detail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BankReconciliationID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [StatementDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_ChequeRegister] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PresentedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_CreditorPaymentsHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChequeID] INT NOT NULL DEFAULT 0,
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0,
+    [CreditReconcileFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_PromptPayment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChequeID] INT NOT NULL DEFAULT 0,
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+-- The purchase order financial statuses (NumField1 holds ePurchaseOrderFinStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_FIN_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_FIN_STATUS', 'PRC', 'Priced', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_FIN_STATUS', 'INV', 'Invoiced', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_FIN_STATUS', 'CAN', 'Cancelled', 4)
+GO
+-- Putaways (clsPutAway): stock moved out of a receipt bin (BinLocationID) into the bins of its batch bins; numbered
+-- by the AUTO_NUMBER STOCK_PUTAWAY.
+CREATE TABLE [WMS_PutAway] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PutAwayNo] NVARCHAR(255) NULL,
+    [PutAwayDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [MfgJobID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [SystemType] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_PutAwayLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PutAwayID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [StockQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_PutAwayBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PutAwayID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [StockQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [MixName] NVARCHAR(255) NULL,
+    [IssueNo] INT NOT NULL DEFAULT 0
+)
+GO
+-- The contents of a package ([WMS_Package]).
+CREATE TABLE [WMS_PackageLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+-- The putaway statuses (NumField1 holds ePutawayStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PUT_AWAY_STATUS', 'ISS', 'Issued', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PUT_AWAY_STATUS', 'CAN', 'Cancelled', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PUT_AWAY_STATUS', 'ACT', 'Actioned', 3)
 GO

@@ -23,7 +23,7 @@ Public Class clsPurchaseOrderStatusVar
 	'Purpose: Returns the requested field from the purchase_order_status lookup for the given status
 	'Accepts: eStatus - the status to look in
 	'Returns: the field's value, or an empty string if not found
-	Public Shared Function GetValue(ByVal eStatus As ePurchaseOrderStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
+	Public Shared Function GetValue(ByVal eStatus As ePurchaseOrderStatus, ByVal typConnection As clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
 		Dim sReturnValue As String = ""
 
 		Try

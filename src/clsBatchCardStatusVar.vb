@@ -17,7 +17,7 @@ Public Class clsBatchCardStatusVar
         End Try
     End Sub
 
-    Public Shared Function GetValue(ByVal eStatus As eBatchCardStatus, ByVal typConnection As clsConnectionVars, Optional eField As ReturnTypes = ReturnTypes.Description) As String
+    Public Shared Function GetValue(ByVal eStatus As eBatchCardStatus, ByVal typConnection As clsConnectionVars, Optional eField As ReturnTypes = ReturnTypes.ID) As String
 
         Dim sReturnValue As String = ""
 

@@ -526,7 +526,7 @@ Public Class clsPurchaseOrderFinStatusVar
 
     Public Shared Function GetValue(ByVal eStatus As ePurchaseOrderFinStatus, _
                                 ByVal typConnection As clsConnectionVars, _
-                                Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Description) As String
+                                Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
 
         Dim sValue As String = ""
 

@@ -2,7 +2,7 @@
 ' IF ... [ELSE ...] for the command to choose a branch, and rewrites, in each statement, only what
 ' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM, IDENTITY columns, date parts,
 ' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
-' list, + joining text, UPDATE ... FROM that names its target again). SQLite runs the result.
+' list, + joining text, UPDATE ... FROM that names its target again, with a join or only an alias). SQLite runs the result.
 
 Friend Enum TokenKind
     Space
@@ -408,7 +408,7 @@ Friend Module TSqlBatch
     End Function
 
     ''' <summary>
-    ''' UPDATE T SET ... FROM [(]T [INNER|LEFT] JOIN X ON c ...[)] or FROM X [INNER] JOIN T ON c: SQLite's UPDATE ... FROM
+    ''' UPDATE T SET ... FROM [(]T [INNER|LEFT] JOIN X ON c ...[)] or FROM X [[INNER] JOIN Y ON d ...] [INNER] JOIN T ON c (X may be (SELECT ...) [AS] x): SQLite's UPDATE ... FROM
     ''' may not name the target again, so T and its join words leave the FROM (which keeps X) and c joins the WHERE.
     ''' </summary>
     Private Sub RewriteUpdateFrom(lst As List(Of Token), iUpdate As Integer)
@@ -436,17 +436,58 @@ Friend Module TSqlBatch
             End If
         End If
         If iSource < 0 Then Exit Sub
+        ' FROM T [AS] a with no join: SQLite names the alias on the target instead (UPDATE T AS a SET ... WHERE).
+        If String.Equals(lst(iSource).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
+            Dim iAlias = NextSignificant(lst, iSource)
+            If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = NextSignificant(lst, iAlias)
+            If iAlias = iWhere Then
+                lst.RemoveRange(iFrom, iSource - iFrom + 1)
+                Exit Sub
+            End If
+            If (lst(iAlias).Kind = TokenKind.Word OrElse lst(iAlias).Kind = TokenKind.Name) AndAlso Not lst(iAlias).IsWord("INNER", "LEFT", "OUTER", "JOIN", "CROSS") AndAlso
+               NextSignificant(lst, iAlias) = iWhere Then
+                Dim sAlias As String = lst(iAlias).Text
+                lst.RemoveRange(iFrom, iAlias - iFrom + 1)
+                lst.Insert(iTarget + 1, New Token(TokenKind.Space, " AS " & sAlias & " "))
+                Exit Sub
+            End If
+        End If
         Dim iCutFrom As Integer = iSource
-        Dim iJoin = NextSignificant(lst, iSource)
+        ' FROM (SELECT ...) [AS] x JOIN T ON c: the derived table and its alias stand as X.
+        Dim iSourceEnd As Integer = iSource
+        If lst(iSource).IsSymbol("(") AndAlso MatchingParen(lst, iSource) > iSource Then
+            iSourceEnd = MatchingParen(lst, iSource)
+            Dim iAfter = NextSignificant(lst, iSourceEnd)
+            If iAfter >= 0 AndAlso lst(iAfter).IsWord("AS") Then iAfter = NextSignificant(lst, iAfter)
+            If iAfter >= 0 AndAlso (lst(iAfter).Kind = TokenKind.Word OrElse lst(iAfter).Kind = TokenKind.Name) AndAlso Not lst(iAfter).IsWord("INNER", "LEFT", "OUTER", "JOIN", "CROSS") Then iSourceEnd = iAfter
+        End If
+        Dim iJoin = NextSignificant(lst, iSourceEnd)
         While iJoin >= 0 AndAlso lst(iJoin).IsWord("INNER", "LEFT", "OUTER")
             iJoin = NextSignificant(lst, iJoin)
         End While
         If iJoin < 0 OrElse Not lst(iJoin).IsWord("JOIN") Then Exit Sub
         If Not String.Equals(lst(iSource).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
             ' FROM X [INNER] JOIN T ON c: T and its join words leave the FROM instead (which keeps X).
-            iCutFrom = NextSignificant(lst, iSource)
+            iCutFrom = NextSignificant(lst, iSourceEnd)
             iJoin = NextSignificant(lst, iJoin)
-            If iJoin < 0 OrElse Not String.Equals(lst(iJoin).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then Exit Sub
+            ' FROM X JOIN Y ON c1 JOIN T ON c2: the joins before T's stay in the FROM.
+            While iJoin >= 0 AndAlso Not String.Equals(lst(iJoin).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase)
+                Dim iNext As Integer = -1, iJoinDepth As Integer = 0
+                For j As Integer = iJoin + 1 To If(iWhere >= 0, iWhere - 1, lst.Count - 1)
+                    If lst(j).IsSymbol("(") Then iJoinDepth += 1
+                    If lst(j).IsSymbol(")") Then iJoinDepth -= 1
+                    If iJoinDepth = 0 AndAlso lst(j).IsWord("INNER", "LEFT", "JOIN") Then iNext = j : Exit For
+                Next
+                If iNext < 0 Then Exit Sub
+                iCutFrom = iNext
+                iJoin = iNext
+                While iJoin >= 0 AndAlso lst(iJoin).IsWord("INNER", "LEFT", "OUTER")
+                    iJoin = NextSignificant(lst, iJoin)
+                End While
+                If iJoin < 0 OrElse Not lst(iJoin).IsWord("JOIN") Then Exit Sub
+                iJoin = NextSignificant(lst, iJoin)
+            End While
+            If iJoin < 0 Then Exit Sub
             If NextSignificant(lst, iJoin) < 0 OrElse Not lst(NextSignificant(lst, iJoin)).IsWord("ON") Then Exit Sub
         End If
         ' The ON of that join runs to the next join word, the WHERE, or the end.
@@ -530,6 +571,10 @@ Friend Module TSqlBatch
                 ' LIKE 'SO[0-9]%': SQLite's LIKE knows no [ ] classes; the same test as a regular expression.
                 lst(i) = New Token(TokenKind.Word, "REGEXP")
                 lst(iNext) = New Token(TokenKind.Text, "'" & TSqlLikePattern.ToRegex(lst(iNext).Text.Substring(1, lst(iNext).Text.Length - 2).Replace("''", "'")).Replace("'", "''") & "'")
+            ElseIf tok.IsWord("dbo") AndAlso i + 1 < lst.Count AndAlso lst(i + 1).IsSymbol(".") Then
+                ' dbo.[Param]: SQLite would take dbo for an attached database; the table is the main one's.
+                lst.RemoveRange(i, 2)
+                Continue While
             ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "IFNULL")
             ElseIf tok.IsWord("DATEADD", "DATEDIFF") AndAlso bCall Then

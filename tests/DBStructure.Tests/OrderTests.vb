@@ -215,4 +215,73 @@ Public Class OrderTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A stock row of product 31 in warehouse 4 (principal -1, as sales commitments match it); returns its ID.</summary>
+    Private Shared Function AddStockRow(ByVal typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, 31, 4, 500)"))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>The carton of product 31, 12 stock units; returns its ProdAltUOM ID.</summary>
+    Private Shared Function AddCartonUOM(ByVal typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [Description], [ConversionQty]) VALUES (31, 'Carton', 12)"))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A new sales order of customer 12 from warehouse 4 with one line of product 31: 5 cartons of 12.</summary>
+    Private Shared Function NewSalesOrder(ByVal lStatusID As Long, ByVal lCartonID As Long) As cls_SalesOrder
+        Dim typOrder As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4, .OperationalStatusID = lStatusID,
+                                                 .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
+        typOrder.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = 31, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = lCartonID, ._UOMConvQty = 12, .UnitPrice = 2.5}}
+        Return typOrder
+    End Function
+
+    <Fact>
+    Public Sub SavedSalesOrderIsNumberedAndCommitsItsStock()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
+        Dim lStockID As Long = AddStockRow(typConnection)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        ' The statuses are cached for the process; a new instance reloads them, as after they change.
+        Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
+
+        Dim sOrderNo As String = clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection)
+        Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [SalesOrderID], [QtyOrdered], [SOHQuantity] FROM [SalesOrderLine]")
+
+        Assert.Equal("SO000001", sOrderNo)
+        Assert.Equal("PO-900", clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).CustomerReference)
+        Assert.Equal(1, dtsLines.Tables(0).Rows.Count)
+        Assert.Equal(typOrder.ID, CLng(dtsLines.Tables(0).Rows(0)("SalesOrderID")))
+        Assert.Equal(60D, CDec(dtsLines.Tables(0).Rows(0)("SOHQuantity")))
+        ' The line's stock quantity is committed against the product in its warehouse.
+        Assert.Equal(60D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWH] WHERE [ID] = " & lStockID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub UpdatedSalesOrderMovesItsCommitmentToTheNewQuantityAndStatus()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
+        Dim lStockID As Long = AddStockRow(typConnection)
+        Dim lForecastID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Forecast)
+        Dim lEnteredID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(lForecastID, AddCartonUOM(typConnection))
+        Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+        Dim sCommitted As String = "SELECT [FcstCommittedQty], [CommittedQty] FROM [WMS_ProdWH] WHERE [ID] = " & lStockID
+        ' A forecast order commits its stock as forecast only.
+        Assert.Equal(60D, CDec(typConnection.dbcConnector.GetDataSet(sCommitted).Tables(0).Rows(0)("FcstCommittedQty")))
+
+        Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrderDetail(typOrder.ID, typConnection)
+        typRead.OperationalStatusID = lEnteredID
+        typRead.SalesOrderLines(0).QtyOrdered = 2
+        Assert.True(clsSalesOrder.UpdateSalesOrder(typRead, False, False, False, False, typConnection))
+
+        Dim rowStock As DataRow = typConnection.dbcConnector.GetDataSet(sCommitted).Tables(0).Rows(0)
+        Assert.Equal(0D, CDec(rowStock("FcstCommittedQty")))
+        Assert.Equal(24D, CDec(rowStock("CommittedQty")))
+        Assert.Equal(24D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQuantity] FROM [SalesOrderLine]").Tables(0).Rows.Cast(Of DataRow).Single()(0)))
+        Assert.Equal(lEnteredID, clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).OperationalStatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

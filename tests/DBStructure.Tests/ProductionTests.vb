@@ -1,0 +1,79 @@
+Imports DBConnector
+
+''' <summary>Production documents: batch cards and manufacturing jobs, on the stand-in database.</summary>
+Public Class ProductionTests
+
+    ''' <summary>Inserts a product row with the given code and returns its ID.</summary>
+    Private Shared Function SeedProduct(typConnection As clsConnectionVars, sCode As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>Adds a Param row of the given group with NumField1 holding iValue; returns its ID.</summary>
+    Private Shared Function SeedParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iValue As Integer) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES (@Param, @Code, @Code, @Value, 1)",
+                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Value", iValue}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>The batch card statuses (NumField1 holds eBatchCardStatus) and the BATCH_CARD numbering; returns the Entered status ID and sets lForecastID.</summary>
+    Private Shared Function SeedBatchCardSetup(typConnection As clsConnectionVars, Optional ByRef lForecastID As Long = 0) As Long
+        Dim lEnteredID As Long = SeedParam(typConnection, "BATCH_CARD_STATUS", "ENTERED", eBatchCardStatus.Entered)
+        lForecastID = SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECAST", eBatchCardStatus.Forecast)
+        SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECASTPROP", eBatchCardStatus.ForecastProposed)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'BATCH_CARD', 'Batch card', 'FML_BatchCard', 'BatchNumber', 'B', '', 4, 1)"))
+        Return lEnteredID
+    End Function
+
+    <Fact>
+    Public Sub SavedBatchCardIsNumberedAndLogged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty], [MFGCommittedQty]) VALUES (-1, @ProductID, 3, 500, 10)", New Hashtable From {{"@ProductID", lResin}}))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        ' 120 of resin in its stock unit (conversion 1) for the 200 of paint.
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+
+        Assert.True(typCard.ID > 0)
+        Assert.Equal("B0001", typCard.BatchNumber)
+        Dim dtCard As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [BatchNumber], [Quantity] FROM [FML_BatchCard] WHERE [ID] = " & typCard.ID).Tables(0)
+        Assert.Equal("B0001", dtCard.Rows(0)("BatchNumber").ToString())
+        ' A top-most card points at itself (its stored TopMostBatchCardID stays 0).
+        Assert.Equal(typCard.ID, typCard.TopMostBatchCardID)
+        Assert.Equal(200.0, CDbl(dtCard.Rows(0)("Quantity")))
+        Dim dtHistory As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ActionType] FROM [FML_BatchCardHistory] WHERE [BatchCardID] = " & typCard.ID).Tables(0)
+        Assert.Equal(1, dtHistory.Rows.Count)
+        Assert.Equal(CInt(eBatchCardHistoryAction.Created), CInt(dtHistory.Rows(0)(0)))
+        ' The resin the card needs is committed to manufacturing in the card's warehouse.
+        Assert.Equal(130D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)(0)))
+        Assert.Equal(120.0, CDbl(typConnection.dbcConnector.GetDataSet("SELECT [SOHStdQuantity] FROM [FML_BatchCardLine] WHERE [BatchCardID] = " & typCard.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ForecastBatchCardCommitsItsMaterialsAsForecast()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lForecastID As Long
+        SeedBatchCardSetup(typConnection, lForecastID)
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 100, .StatusID = lForecastID, .WarehouseID = 3, .ScheduledDate = #2/1/2027#}
+        ' 2 of resin in the line's unit make 1 stock unit.
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 80, .MixName = "Mix", ._SOHConvQty = 0.5D}}
+        typCard.BatchProcLines = {}
+
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+
+        Dim rowStock As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [FcstMFGCommittedQty], [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)
+        Assert.Equal(40D, CDec(rowStock("FcstMFGCommittedQty")))
+        Assert.Equal(0D, CDec(rowStock("MFGCommittedQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

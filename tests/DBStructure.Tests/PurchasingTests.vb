@@ -1,0 +1,166 @@
+''' <summary>Purchasing on the stand-in database: saving a purchase order with its lines, receipting it into stock (whole or in part, with a back order), cancelling it, and putting received stock away.</summary>
+Public Class PurchasingTests
+
+    ''' <summary>The AUTO_NUMBER parameter PURCHASE_ORDER that numbers the orders (table, column, prefix, digits, starting number).</summary>
+    Private Shared Sub SeedOrderNumbering(typConnection As clsConnectionVars)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'PURCHASE_ORDER', 'Purchase order', 'PurchaseOrder', 'OrderNo', 'PO', '', 4, 1)"))
+    End Sub
+
+    ''' <summary>A product with a unit of measure that holds ConversionQty of its stock unit; returns the unit's ID.</summary>
+    Private Shared Function SeedProductUOM(typConnection As clsConnectionVars, ByRef lProductID As Long, decConversionQty As Decimal) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
+        lProductID = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('UOM', 'CTN', 'Carton')"))
+        Dim colParameters As New Hashtable From {{"@ProductID", lProductID}, {"@UOMID", typConnection.dbcConnector.Identity}, {"@Qty", decConversionQty}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, @Qty)", colParameters))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A standard order type (PURCHASE_ORDER_TYPE with no special NumField1); returns its ID.</summary>
+    Private Shared Function SeedStandardOrderType(typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'STD', 'Standard', '1', 0)"))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A new order from supplier 7 into warehouse 1, status Entered: one line of 3 cartons at 2.50.</summary>
+    Private Shared Function NewOrder(typConnection As clsConnectionVars, lProductID As Long, lUOMID As Long) As cls_PurchaseOrder
+        Dim typOrder As New cls_PurchaseOrder With {.SupplierID = 7, .SupplierName = "Acme Supplies", .WarehouseID = 1, .OrderDate = Today, .Reference = "Q-1", .OrderTypeID = SeedStandardOrderType(typConnection), .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
+        typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
+        typOrder.SubTotal = 7.5
+        typOrder.LocalSubTotal = 7.5
+        Return typOrder
+    End Function
+
+    <Fact>
+    Public Sub SavedPurchaseOrderIsNumberedWithItsLinesInStockUnits()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+
+        Dim sOrderNo As String = clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection)
+
+        Assert.Equal("PO0001-00", sOrderNo)
+        Dim dsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [ProductID], [QtyOrdered], [SOHQtyOrdered] FROM [PurchaseOrderLine] WHERE [PurchaseOrderID] = " & typOrder.ID)
+        Assert.Equal(1, dsLines.Tables(0).Rows.Count)
+        Assert.Equal(36D, CDec(dsLines.Tables(0).Rows(0)("SOHQtyOrdered")))
+        ' The ordered stock units are on order in the warehouse.
+        Dim dsStock As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [OnOrderQty] FROM [WMS_ProdWH] WHERE [WarehouseID] = 1 AND [ProductID] = " & lProductID)
+        Assert.Equal(36D, CDec(dsStock.Tables(0).Rows(0)("OnOrderQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptedOrderPutsItsStockOnHandAndTakesItOffOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+
+        ' The receipt: all 3 cartons arrive, in one batch, into bin A-01.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'A-01', 'Aisle A')"))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+        typOrder._OrigStatusID = typOrder.StatusID
+        typOrder.StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection))
+        typOrder._IsReceipt = True
+        typOrder.ReceiptDate = Today
+        With typOrder.PurchaseOrderLines(0)
+            .QtyReceived = 3
+            .BatchDetailLines.Add(New cls_PurchaseOrderBatchDetail With {.SerialBatch = "B1", .BinLocationID = lBinID, .QtyOrdered = 3, .QtyReceived = 3, .UnitCost = 2.5})
+        End With
+        Dim bSaved As Boolean = clsPurchaseOrder.UpdatePurchaseOrder(typOrder, False, typConnection)
+
+        Assert.True(bSaved)
+        Dim dsStock As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [SOHQty], [OnOrderQty] FROM [WMS_ProdWH] WHERE [WarehouseID] = 1 AND [ProductID] = " & lProductID)
+        Assert.Equal(36D, CDec(dsStock.Tables(0).Rows(0)("SOHQty")))
+        Assert.Equal(0D, CDec(dsStock.Tables(0).Rows(0)("OnOrderQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledOrderIsNoLongerOnOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'PURCHASE_ORDER', 'Purchase Order', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.PurchaseOrder)}}))
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        typOrder.FinancialStatusID = CLng(clsPurchaseOrderFinStatusVar.GetValue(ePurchaseOrderFinStatus.Priced, typConnection))
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+
+        Assert.True(clsPurchaseOrder.CancelPurchaseOrder(typOrder.ID, typConnection))
+
+        Assert.Equal(ePurchaseOrderStatus.Cancelled, clsPurchaseOrderStatusVar.GetEnumValue(clsPurchaseOrder.GetPurchaseOrder(typOrder.ID, typConnection, True).StatusID, typConnection))
+        Dim dsStock As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [OnOrderQty] FROM [WMS_ProdWH] WHERE [WarehouseID] = 1 AND [ProductID] = " & lProductID)
+        Assert.Equal(0D, CDec(dsStock.Tables(0).Rows(0)("OnOrderQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub IssuedPutawayMovesStockFromTheReceiptBinToItsBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_PUTAWAY', 'Putaway', 'WMS_PutAway', 'PutAwayNo', 'PA', '', 4, 1)"))
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'RCV', 'Receiving')"))
+        Dim lReceiptBinID As Long = db.Identity
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'A-01', 'Aisle A')"))
+        Dim lShelfBinID As Long = db.Identity
+        ' 36 units of batch B1 wait in the receiving bin.
+        Dim colStock As New Hashtable From {{"@ProductID", lProductID}, {"@BinID", lReceiptBinID}}
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty]) VALUES (@ProductID, 1, 36)", colStock))
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_ProdWHBatch] ([ProductID], [WarehouseID], [Serial_Batch], [SOHQty]) VALUES (@ProductID, 1, 'B1', 36)", colStock))
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (@ProductID, 1, @BinID, 'B1', 36)", colStock))
+
+        Dim typPutAway As New cls_WMS_PutAway With {.WarehouseID = 1, .BinLocationID = lReceiptBinID, .PutAwayDate = Today, .StatusID = clsPutAwayStatusVar.GetStatusID(ePutawayStatus.Issued, typConnection)}
+        typPutAway.BatchBins.Add(New cls_WMS_PutAwayBatchBin With {.ProductID = lProductID, .SerialBatch = "B1", .StockQty = 36, .PickedQty = 36, .BinLocationID = lShelfBinID, .UOMID = lUOMID})
+
+        Dim bSaved As Boolean = clsPutAway.InsertWMS_PutAway(typPutAway, True, typConnection)
+
+        Assert.True(bSaved)
+        Assert.Equal("PA0001", typPutAway.PutAwayNo)
+        Dim dsBins As DataSet = db.GetDataSet("SELECT [BinLocationID], [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ProductID] = " & lProductID & " ORDER BY [BinLocationID]")
+        Assert.Equal({lReceiptBinID & "=0", lShelfBinID & "=36"}, dsBins.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r("BinLocationID")) & "=" & CDec(r("SOHQty")).ToString("0")).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PartReceiptLeavesTheRestOnABackOrderOfTheSameNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'A-01', 'Aisle A')"))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+
+        ' 2 of the 3 cartons arrive; the third is back ordered.
+        typOrder._OrigStatusID = typOrder.StatusID
+        typOrder.StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection))
+        typOrder._IsReceipt = True
+        typOrder._CreateBackOrder = True
+        typOrder.ReceiptDate = Today
+        With typOrder.PurchaseOrderLines(0)
+            .QtyReceived = 2
+            .QtyBackOrder = 1
+            .BatchDetailLines.Add(New cls_PurchaseOrderBatchDetail With {.SerialBatch = "B1", .BinLocationID = lBinID, .QtyOrdered = 2, .QtyReceived = 2, .UnitCost = 2.5})
+        End With
+        Dim bSaved As Boolean = clsPurchaseOrder.UpdatePurchaseOrder(typOrder, False, typConnection)
+
+        Assert.True(bSaved)
+        Dim dsOrders As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [ID], [OrderNo], [BackOrderNo] FROM [PurchaseOrder] ORDER BY [ID]")
+        Assert.Equal({"PO0001-00", "PO0001-01"}, dsOrders.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("OrderNo").ToString & "-" & r("BackOrderNo").ToString).ToArray())
+        Dim lBackOrderID As Long = CLng(dsOrders.Tables(0).Rows(1)("ID"))
+        Dim dsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [QtyOrdered], [SOHQtyOrdered] FROM [PurchaseOrderLine] WHERE [PurchaseOrderID] = " & lBackOrderID)
+        Assert.Equal(12D, CDec(dsLines.Tables(0).Rows(0)("SOHQtyOrdered")))
+        Dim dsStock As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [SOHQty], [OnOrderQty] FROM [WMS_ProdWH] WHERE [WarehouseID] = 1 AND [ProductID] = " & lProductID)
+        Assert.Equal("24/12", CDec(dsStock.Tables(0).Rows(0)("SOHQty")).ToString("0") & "/" & CDec(dsStock.Tables(0).Rows(0)("OnOrderQty")).ToString("0"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

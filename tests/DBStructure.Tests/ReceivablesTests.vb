@@ -1,0 +1,238 @@
+''' <summary>Receivables: saving a debtor invoice and receipting cash against it, on the stand-in database.</summary>
+Public Class ReceivablesTests
+
+    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, 4 digits, starting at 1.</summary>
+    Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String)
+        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', 4, 1)", colParameters))
+    End Sub
+
+    ''' <summary>A debtor invoice of one line of 100.00 plus 10.00 tax, distributed to two GL accounts.</summary>
+    Private Shared Function NewInvoice() As cls_FMS_InvoiceHeader
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/10/2026#,
+            .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110, .ExchangeRate = 1}
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 2, .Amount = 50, .LineID = 1, .Notes = "Pallets"}}
+        typInvoice.InvoiceDistributions = {New cls_FMS_InvoiceDistribution With {.GL_AccountID = 41, .Description = "Sales", .Amount = -100},
+                                           New cls_FMS_InvoiceDistribution With {.GL_AccountID = 12, .Description = "Debtors", .Amount = 110}}
+        Return typInvoice
+    End Function
+
+    <Fact>
+    Public Sub NewInvoiceIsNumberedAndSavedWithItsLinesAndDistributions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "CREDIT_NOTES", "FMS_InvoiceHeader", "InvoiceNo", "CRN")
+        Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
+
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+        Dim typRead As cls_FMS_InvoiceHeader = clsInvoiceHeader.GetFMS_InvoiceHeader(typInvoice.ID, typConnection)
+
+        Assert.Equal("INV0001", typInvoice.InvoiceNo)
+        Assert.Equal("INV0001", typRead.InvoiceNo)
+        Assert.Equal("Acme Stores", typRead.CustName)
+        Assert.Equal(110.0, typRead.TotalAmount)
+        Assert.Equal(#3/10/2026#, typRead.DateField1)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [Qty], [Amount], [Notes] FROM [FMS_InvoiceLines] WHERE [InvoiceHeaderID] = " & typInvoice.ID)
+        Assert.Equal("Pallets", CStr(Assert.Single(dtaLines.Rows)("Notes")))
+        Dim dtaDistribution As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_InvoiceDistribution] WHERE [InvoiceHeaderID] = " & typInvoice.ID & " ORDER BY [GL_AccountID]")
+        Assert.Equal(2, dtaDistribution.Rows.Count)
+        Assert.Equal(110D, CDec(dtaDistribution.Rows(0)("Amount")))
+        ' A credit note is numbered from its own sequence.
+        Dim typCredit As cls_FMS_InvoiceHeader = NewInvoice()
+        typCredit._IsCreditNotes = True
+        Assert.True(clsInvoice.SaveInvoice(typCredit, typConnection))
+        Assert.Equal("CRN0001", typCredit.InvoiceNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SavingAnExistingInvoiceReplacesItsLinesAndDistributions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+
+        typInvoice.TotalAmount = 220
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1, .Notes = "Freight"},
+                                   New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 2, .Notes = "Storage"}}
+        typInvoice.InvoiceDistributions = {New cls_FMS_InvoiceDistribution With {.GL_AccountID = 12, .Description = "Debtors", .Amount = 220}}
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+
+        Assert.Equal(220.0, clsInvoiceHeader.GetFMS_InvoiceHeader(typInvoice.ID, typConnection).TotalAmount)
+        Assert.Equal("INV0001", clsInvoiceHeader.GetFMS_InvoiceHeader(typInvoice.ID, typConnection).InvoiceNo)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [Notes] FROM [FMS_InvoiceLines] WHERE [InvoiceHeaderID] = " & typInvoice.ID & " ORDER BY [LineID]")
+        Assert.Equal(2, dtaLines.Rows.Count)
+        Assert.Equal("Storage", CStr(dtaLines.Rows(1)("Notes")))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_InvoiceDistribution] WHERE [InvoiceHeaderID] = " & typInvoice.ID).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Adds a Param row and returns its ID.</summary>
+    Private Shared Function AddParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal dNumField1 As Decimal) As Long
+        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num", dNumField1}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Num)", colParameters))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>Saves an invoice of 110.00 to a new debtor owing 110.00 and posts it to the debtor's ledger; returns the invoice.</summary>
+    Private Shared Function PostedInvoice(ByVal typConnection As clsConnectionVars, ByVal lInvoiceDocTypeID As Long, ByVal lPeriodID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 110)"))
+        lDebtorID = typConnection.dbcConnector.Identity()
+        Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
+        typInvoice.CustID = lDebtorID
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+        Dim colParameters As New Hashtable From {{"@DocType", lInvoiceDocTypeID}, {"@InvoiceID", typInvoice.ID}, {"@DebtorID", lDebtorID}, {"@PeriodID", lPeriodID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_DebtorTransaction] ([DocumentTypeID], [DocumentReferenceID], [DebtorID], [RecordDate], [TransactionAmount], [GLPeriodID], [OriginalAmount], [OpeningBalanceAmount], [ClosingBalanceAmount]) " &
+                                                       "VALUES (@DocType, @InvoiceID, @DebtorID, '2026-03-10', 110, @PeriodID, 110, 0, 110)", colParameters))
+        Return typInvoice
+    End Function
+
+    <Fact>
+    Public Sub CommittedReceiptIsNumberedAndSettlesTheInvoiceInTheDebtorsLedger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Const lPeriodID As Long = 3
+        Dim lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
+
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 110, .PaymentReference = "EFT 42", .ExchangeRate = 1}
+        typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 110,
+                              ._DebtorID = lDebtorID, ._OpeningBalance = 110, ._OriginalAmount = 110, ._OriginalDate = #3/10/2026#, ._DueDate = #4/9/2026#}}
+        Dim sSQL As String = clsCashReceipt.GetSQL_InsertCashReceipt(typReceipt, True, lPeriodID, typConnection)
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, sSQL))
+
+        Dim lReceiptID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CashReceiptsHeader]").Rows(0)("ID"))
+        Dim typRead As cls_FMS_CashReceiptsHeader = clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(lReceiptID, typConnection)
+        Assert.Equal("R0001", typRead.ReceiptNo)
+        Assert.Equal(lPeriodID, typRead.GLPeriodID)
+        Assert.Equal("EFT 42", typRead.PaymentReference)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocRefID], [AmountPaid] FROM [FMS_CashReceiptsLines] WHERE [CashReceiptsHeaderID] = " & lReceiptID)
+        Assert.Equal(typInvoice.ID, CLng(Assert.Single(dtaLines.Rows)("DocRefID")))
+        ' The receipt posts -110 against the invoice, closing it at 0; the invoice's postings, now summing to 0, are marked paid in the latest period.
+        Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [TransactionAmount], [ClosingBalanceAmount], [TransactionTypeID], [PaymentTypeID], [PaymentReferenceID], [GLPeriodID_FullyPaid_Allocated] FROM [FMS_DebtorTransaction] WHERE [DocumentReferenceID] = " & typInvoice.ID & " ORDER BY [ID]")
+        Assert.Equal(2, dtaLedger.Rows.Count)
+        Assert.Equal(-110D, CDec(dtaLedger.Rows(1)("TransactionAmount")))
+        Assert.Equal(0D, CDec(dtaLedger.Rows(1)("ClosingBalanceAmount")))
+        Assert.Equal(lReceiptTxnTypeID, CLng(dtaLedger.Rows(1)("TransactionTypeID")))
+        Assert.Equal(lReceiptDocTypeID, CLng(dtaLedger.Rows(1)("PaymentTypeID")))
+        Assert.Equal(lReceiptID, CLng(dtaLedger.Rows(1)("PaymentReferenceID")))
+        Assert.Equal(lPeriodID, CLng(dtaLedger.Rows(0)("GLPeriodID_FullyPaid_Allocated")))
+        Assert.Equal(0.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BankDepositIsNumberedAndTakesInTheReceiptsItCovers()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
+        Dim lReceiptIDs(2) As Long
+        For i As Integer = 0 To 2
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [BankAccountID], [TotalAmount]) VALUES (@No, 5, @Amount)",
+                                                           New Hashtable From {{"@No", "R000" & (i + 1)}, {"@Amount", 100 * (i + 1)}}))
+            lReceiptIDs(i) = typConnection.dbcConnector.Identity()
+        Next
+        Dim typDeposit As New cls_FMS_BankDeposit With {.BankAccountID = 5, .UserID = 1, .ReceiptDate = #3/21/2026#, ._CashReceiptIDs = {lReceiptIDs(0), lReceiptIDs(2)}}
+
+        Assert.True(clsBankDeposit.InsertFMS_BankDeposit(typDeposit, typConnection))
+        Dim typRead As cls_FMS_BankDeposit = clsBankDeposit.GetFMS_BankDeposit(typDeposit.ID, typConnection)
+
+        Assert.Equal("DEP0001", typDeposit.DepositNo)
+        Assert.Equal("DEP0001", typRead.DepositNo)
+        Assert.Equal(5L, typRead.BankAccountID)
+        Assert.Equal(#3/21/2026#, typRead.ReceiptDate)
+        ' Only the receipts named are deposited: 100 + 300.
+        Dim dtaDeposited As DataTable = typConnection.dbcConnector.GetDataTable("SELECT SUM([TotalAmount]) AS [Total], COUNT(*) AS [Receipts] FROM [FMS_CashReceiptsHeader] WHERE [BankDepositID] = " & typDeposit.ID)
+        Assert.Equal(400D, CDec(dtaDeposited.Rows(0)("Total")))
+        Assert.Equal(2L, CLng(dtaDeposited.Rows(0)("Receipts")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The parameters clsBankRecVariables loads: every reference type a reconciliation line may name, and the statuses.</summary>
+    Private Shared Function AddBankRecParams(ByVal typConnection As clsConnectionVars) As Dictionary(Of eDocumentReferenceType, Long)
+        Dim dicTypes As New Dictionary(Of eDocumentReferenceType, Long)
+        For Each eType As eDocumentReferenceType In {eDocumentReferenceType.Debtor_Receipt, eDocumentReferenceType.Creditor_Payment, eDocumentReferenceType.Creditor_Payment_AutoEFT,
+                                                     eDocumentReferenceType.Journal, eDocumentReferenceType.ReconciliationExtra, eDocumentReferenceType.Creditor_Invoice,
+                                                     eDocumentReferenceType.Creditor_AdjustmentNote, eDocumentReferenceType.PromptPayment, eDocumentReferenceType.BankDeposit}
+            dicTypes(eType) = AddParam(typConnection, "DOCUMENT_REF_TYPE", eType.ToString(), eType)
+        Next
+        AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "ENTERED", eBankReconciliationStatus.Entered)
+        AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "ENTERED", eReconciliationExtraStatus.Entered)
+        AddParam(typConnection, "RECONCILIATION_EXTRA_TYPE", "INCOME", eReconciliationExtraType.Income)
+        Return dicTypes
+    End Function
+
+    <Fact>
+    Public Sub ReconciledStatementMarksItsDepositAndReceiptAndPresentsTheCheque()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
+        Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = AddBankRecParams(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankDeposit] ([DepositNo], [BankAccountID]) VALUES ('DEP0001', 5)"))
+        Dim lDepositID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [BankAccountID], [TotalAmount]) VALUES ('R0009', 5, 75)"))
+        Dim lReceiptID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_ChequeRegister] ([PresentedDate]) VALUES (NULL)"))
+        Dim lChequeID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorPaymentsHeader] ([ChequeID]) VALUES (@ChequeID)", New Hashtable From {{"@ChequeID", lChequeID}}))
+        Dim lPaymentID As Long = typConnection.dbcConnector.Identity()
+        ' The caller loads the reconciliation variables before building a statement.
+        clsBankRecVariables.Initialise(typConnection)
+
+        Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-3", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1375, .BankAccountID = 5}
+        typStatement.Details = {New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.BankDeposit), .ReferenceID = lDepositID, .StatementDate = #3/22/2026#},
+                                New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.Debtor_Receipt), .ReferenceID = lReceiptID, .StatementDate = #3/23/2026#},
+                                New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.Creditor_Payment), .ReferenceID = lPaymentID, .StatementDate = #3/25/2026#}}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsBankReconciliation.GetSQL_InsertBankReconciliation(typStatement, typConnection)))
+
+        Dim lStatementID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BankReconciliation]").Rows(0)("ID"))
+        Dim typRead As cls_FMS_BankReconciliation = clsBankReconciliation.GetBankReconciliation(lStatementID, True, typConnection)
+        Assert.Equal("BR0001", typRead.ReconciliationNo)
+        Assert.Equal("ST-3", typRead.StatementNo)
+        Assert.Equal(1375.0, typRead.ClosingBalance)
+        Assert.Equal(3, typRead.Details.Length)
+        Assert.Equal(lReceiptID, typRead.Details(1).ReferenceID)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsReconciled] FROM [FMS_BankDeposit] WHERE [ID] = " & lDepositID).Rows(0)(0)))
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [ReconciliatedFlag] FROM [FMS_CashReceiptsHeader] WHERE [ID] = " & lReceiptID).Rows(0)(0)))
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [ReconciliatedFlag] FROM [FMS_CreditorPaymentsHeader] WHERE [ID] = " & lPaymentID).Rows(0)(0)))
+        ' The cheque that paid the creditor is presented on the day the statement shows it.
+        Assert.Equal(#3/25/2026#, CDate(typConnection.dbcConnector.GetDataTable("SELECT [PresentedDate] FROM [FMS_ChequeRegister] WHERE [ID] = " & lChequeID).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StatementWithoutAStatementNumberIsRefused()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typStatement As New cls_FMS_BankReconciliation With {.StatementDate = #3/31/2026#, .BankAccountID = 5}
+
+        Assert.Equal("", clsFMS_BankReconciliation.GetSQL_Insert_FMS_BankReconciliation(typStatement, typConnection))
+        Assert.Contains("[StatementNo] cannot be empty.", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PreReceiptTakesAFolioNumberAndPostsNothingToTheLedger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "PRE_CASH_RECEIPT", "FMS_CashReceiptsHeader", "FolioNo", "PR")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lDebtorID)
+
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 60}
+        typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 60, ._DebtorID = lDebtorID, ._OpeningBalance = 110}}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceipt.GetSQL_InsertCashReceipt(typReceipt, False, 3, typConnection)))
+
+        Dim typRead As cls_FMS_CashReceiptsHeader = clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(" WHERE [CustomerID] = " & lDebtorID, typConnection)
+        Assert.Equal("PR0001", typRead.FolioNo)
+        Assert.Equal("", typRead.ReceiptNo)
+        Assert.Equal(0L, typRead.GLPeriodID)
+        Assert.Equal(60D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [AmountPaid] FROM [FMS_CashReceiptsLines] WHERE [CashReceiptsHeaderID] = " & typRead.ID).Rows(0)(0)))
+        ' Only the invoice's own posting is in the ledger and the debtor still owes it all.
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorTransaction]").Rows.Count)
+        Assert.Equal(110.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

@@ -1,0 +1,178 @@
+''' <summary>Warehouse counting on the stand-in database: stocktake status changes, cancelling and counting lines.</summary>
+Public Class StockCountTests
+
+    ''' <summary>Seeds the STOCKTAKE_STATUS rows (NumField1 = eStocktakeStatus) and returns their Param IDs by status.</summary>
+    Private Shared Function SeedStatuses(typConnection As clsConnectionVars) As Dictionary(Of eStocktakeStatus, Long)
+        Dim dicStatus As New Dictionary(Of eStocktakeStatus, Long)
+        For Each eStatus As eStocktakeStatus In [Enum].GetValues(GetType(eStocktakeStatus))
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCKTAKE_STATUS', @Code, @Code, @Num)", New Hashtable From {{"@Code", eStatus.ToString()}, {"@Num", CInt(eStatus)}}))
+            dicStatus(eStatus) = typConnection.dbcConnector.Identity
+        Next
+        Return dicStatus
+    End Function
+
+    ''' <summary>Seeds a warehouse in a full stocktake holding 10 of product 7 in bin 3, and a stocktake of that bin
+    ''' with the given status. Returns {warehouse, batch bin, stocktake, stocktake line} IDs.</summary>
+    Private Shared Function SeedStocktake(typConnection As clsConnectionVars, lStatusID As Long) As Long()
+        Dim lIDs(3) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [InStocktake]) VALUES ('WH1', 'Counted warehouse', 1)"))
+            lIDs(0) = .Identity
+            Dim colWarehouse As New Hashtable From {{"@WarehouseID", lIDs(0)}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([WarehouseID], [ProductID], [BinLocationID], [SOHQty], [StocktakeQty]) VALUES (@WarehouseID, 7, 3, 10, 10)", colWarehouse))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([WarehouseID], [ProductID], [BinLocationID], [SOHQty], [InStockTake]) VALUES (@WarehouseID, 7, 3, 10, 1)", colWarehouse))
+            lIDs(1) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Stocktake] ([Description], [SnapshotNo], [WarehouseID], [StocktakeStatusID], [IsFullWarehouseStocktake], [DateCreated]) VALUES ('Bin 3', 'ST1', @WarehouseID, @StatusID, 1, GETDATE())", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@StatusID", lStatusID}}))
+            lIDs(2) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [StocktakeLine] ([StocktakeID], [WHBatchBinID], [WarehouseID], [BinLocationID], [ProductID], [SOHQty], [PageNo], [LineNo]) VALUES (@StocktakeID, @BinID, @WarehouseID, 3, 7, 10, 1, 1)", New Hashtable From {{"@StocktakeID", lIDs(2)}, {"@BinID", lIDs(1)}, {"@WarehouseID", lIDs(0)}}))
+            lIDs(3) = .Identity
+        End With
+        Return lIDs
+    End Function
+
+    Private Shared Function ReadValue(typConnection As clsConnectionVars, sSQL As String, lID As Long) As Decimal
+        Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet(sSQL.Replace("@ID", CStr(lID)))
+        Return CDec(dtsData.Tables(0).Rows(0).Item(0))
+    End Function
+
+    <Fact>
+    Public Sub CancellingAGeneratedStocktakeReleasesItsStockAndMarksItCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedStocktake(typConnection, dicStatus(eStocktakeStatus.Generated))
+
+        Assert.True(clsStocktake.CancelStocktake(lIDs(2), typConnection))
+
+        Assert.Equal(dicStatus(eStocktakeStatus.Cancelled), clsStocktake.GetStocktake(lIDs(2), False, typConnection).StocktakeStatusID)
+        Assert.Equal(0D, ReadValue(typConnection, "SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = @ID", lIDs(1)))
+        Assert.Equal(0D, ReadValue(typConnection, "SELECT [StocktakeQty] FROM [WMS_ProdWH] WHERE [WarehouseID] = @ID", lIDs(0)))
+        Assert.Equal(0D, ReadValue(typConnection, "SELECT [InStocktake] FROM [WMS_Warehouse] WHERE [ID] = @ID", lIDs(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnUpdatedStocktakeCannotBeCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedStocktake(typConnection, dicStatus(eStocktakeStatus.Updated))
+
+        Assert.False(clsStocktake.CancelStocktake(lIDs(2), typConnection))
+
+        Assert.Equal(dicStatus(eStocktakeStatus.Updated), clsStocktake.GetStocktake(lIDs(2), False, typConnection).StocktakeStatusID)
+        Assert.Contains("clsStocktake_3", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CountsEnteredForALineAddUpToItsCountedQuantity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedStocktake(typConnection, dicStatus(eStocktakeStatus.Generated))
+
+        Assert.True(clsStocktake.IsStocktakeInComplete(lIDs(2), typConnection))
+        Assert.False(clsStocktake.AreAnyStockLinesEntered(lIDs(2), typConnection))
+        For Each dCount As Double In {6.0, 4.0}
+            Dim typCount As New cls_StocktakeLineCount With {.StocktakeID = lIDs(2), .CountQty = dCount, .EnteredQty = dCount}
+            typCount.StocktakeLine = New cls_StocktakeLine With {.StocktakeID = lIDs(2), .WarehouseID = lIDs(0), .BinLocationID = 3, .ProductID = 7}
+            Assert.True(clsStocktakeLineCount.InsertStocktakeLineCount(typCount, typConnection))
+            Assert.Equal(lIDs(3), typCount.StocktakeLineID)
+        Next
+
+        Assert.Equal(10D, ReadValue(typConnection, "SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = @ID", lIDs(3)))
+        Assert.False(clsStocktake.IsStocktakeInComplete(lIDs(2), typConnection))
+        Assert.True(clsStocktake.AreAnyStockLinesEntered(lIDs(2), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CompletingTheCountReleasesStockButAnUpdatedStocktakeKeepsItsStatus()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedStocktake(typConnection, dicStatus(eStocktakeStatus.Generated))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [StocktakeLine] SET [PreCounted] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(3)}}))
+
+        Assert.True(clsStocktake.UpdateStocktakeStatusWithStatusEnum(lIDs(2), eStocktakeStatus.CountCompleted, typConnection))
+        Assert.Equal(dicStatus(eStocktakeStatus.CountCompleted), clsStocktake.GetStocktake(lIDs(2), False, typConnection).StocktakeStatusID)
+        Assert.Equal(0D, ReadValue(typConnection, "SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = @ID", lIDs(1)))
+        Assert.Equal(10D, ReadValue(typConnection, "SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = @ID", lIDs(3)))
+
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Stocktake] SET [StocktakeStatusID] = @StatusID", New Hashtable From {{"@StatusID", dicStatus(eStocktakeStatus.Updated)}}))
+        Assert.True(clsStocktake.UpdateStocktakeStatusWithStatusEnum(lIDs(2), eStocktakeStatus.Generated, typConnection))
+        Assert.Equal(dicStatus(eStocktakeStatus.Updated), clsStocktake.GetStocktake(lIDs(2), False, typConnection).StocktakeStatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheBatchCardsEnteredPickJobIsItsActiveOneAndIsReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lStatus(1) As Long
+        With typConnection.dbcConnector
+            For nStatus As Integer = 0 To 1
+                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('BATCH_PICK_JOB_STATUS', @Code, @Code, @Value)", New Hashtable From {{"@Code", {"ENTERED", "CONFIRMED"}(nStatus)}, {"@Value", nStatus + 1}}))
+                lStatus(nStatus) = .Identity
+            Next
+            Assert.True(.ExecSQL("INSERT INTO [FML_BatchPickJob] ([PickNumber], [BatchCardID], [WarehouseID], [StatusID], [PickQty], [IssueNo]) VALUES ('B100-1', 40, 2, @StatusID, 25, 1)", New Hashtable From {{"@StatusID", lStatus(1)}}))
+            Assert.True(.ExecSQL("INSERT INTO [FML_BatchPickJob] ([PickNumber], [BatchCardID], [WarehouseID], [StatusID], [PickQty], [IssueNo]) VALUES ('B100-2', 40, 2, @StatusID, 15, 2)", New Hashtable From {{"@StatusID", lStatus(0)}}))
+        End With
+        Dim lActiveID As Long = typConnection.dbcConnector.Identity
+        Dim lFoundID As Long
+
+        Assert.True(clsBatchPickJob.BatchHasActivePickJob(40, typConnection, lFoundID))
+        Dim typPickJob As cls_FML_BatchPickJob = clsBatchPickJob.GetFML_BatchPickJob(lFoundID, typConnection)
+
+        Assert.Equal(lActiveID, lFoundID)
+        Assert.Equal("B100-2", typPickJob.PickNumber)
+        Assert.Equal(15.0, typPickJob.PickQty)
+        Assert.Equal(2, typPickJob.IssueNo)
+        Assert.False(clsBatchPickJob.BatchHasActivePickJob(41, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Seeds PALLET_LOAD numbering (PL and 5 digits) and the PALLET_LOAD_STATUS rows 1 and 2. Returns {status 1, status 2} IDs.</summary>
+    Private Shared Function SeedPalletLoadParams(typConnection As clsConnectionVars) As Long()
+        Dim lStatus(1) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'PALLET_LOAD', 'Pallet loads', 'WMS_PalletLoad', 'LoadNo', 'PL', '', 5, 1)"))
+            For nStatus As Integer = 0 To 1
+                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PALLET_LOAD_STATUS', @Code, @Code, @Num)", New Hashtable From {{"@Code", {"ENTERED", "DESPATCHED"}(nStatus)}, {"@Num", nStatus + 1}}))
+                lStatus(nStatus) = .Identity
+            Next
+        End With
+        Return lStatus
+    End Function
+
+    <Fact>
+    Public Sub PalletLoadIsNumberedHoldsItsPalletAndCanBeCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lStatus() As Long = SeedPalletLoadParams(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo]) VALUES ('P-77')"))
+        Dim lPackageID As Long = typConnection.dbcConnector.Identity
+        Dim typLoad As New cls_WMS_PalletLoad With {.EnteredDate = Today, .StatusID = lStatus(0), .NumPallets = 1, .WarehouseID = 2}
+        typLoad.PalletLines.Add(New cls_WMS_PalletLoadLine With {.PackageID = lPackageID})
+
+        Assert.True(clsPalletLoad.InsertWMS_PalletLoad(typLoad, typConnection))
+        Dim typRead As cls_WMS_PalletLoad = clsPalletLoad.GetWMS_PalletLoad(typLoad.ID, typConnection)
+
+        Assert.Equal("PL00001", typRead.LoadNo)
+        Assert.Equal(1, typRead.NumPallets)
+        Assert.True(clsPalletLoad.PalletExistsInLoad(lPackageID, typConnection))
+        Assert.False(clsPalletLoad.PalletExistsInLoad(lPackageID, typConnection, typLoad.ID))
+        Assert.True(clsPalletLoad.CancelPalletLoad(typLoad.ID, typConnection))
+        Assert.Equal(0L, clsPalletLoad.GetWMS_PalletLoad(typLoad.ID, typConnection).ID)
+        Assert.False(clsPalletLoad.PalletExistsInLoad(lPackageID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADespatchedPalletLoadCannotBeCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lStatus() As Long = SeedPalletLoadParams(typConnection)
+        Dim typLoad As New cls_WMS_PalletLoad With {.EnteredDate = Today, .StatusID = lStatus(1), .WarehouseID = 2}
+        Assert.True(clsPalletLoad.InsertWMS_PalletLoad(typLoad, typConnection))
+
+        Assert.False(clsPalletLoad.CancelPalletLoad(typLoad.ID, typConnection))
+
+        Assert.Equal(typLoad.ID, clsPalletLoad.GetWMS_PalletLoad(typLoad.ID, typConnection).ID)
+        Assert.Contains("clsPalletLoad_6", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

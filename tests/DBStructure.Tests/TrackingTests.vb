@@ -1,0 +1,116 @@
+''' <summary>Transport tracking: consignments' planning rows put onto manifests, on the stand-in database.</summary>
+Public Class TrackingTests
+
+    ''' <summary>A TRACKING_STATUS row whose NumField1 holds the status's number; returns its ID.</summary>
+    Private Shared Function SeedStatus(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal eStatus As e_TrackingStatus) As Long
+        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Number", CInt(eStatus)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRACKING_STATUS', @Code, @Code, @Number)", colParameters))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A consignment with one planning row; returns the planning row's ID.</summary>
+    Private Shared Function SeedPlanning(ByVal typConnection As clsConnectionVars, ByVal sNumber As String, ByVal lStatusID As Long, ByVal iInActual As Integer, ByRef lConsignmentID As Long) As Long
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES (@Number)", New Hashtable From {{"@Number", sNumber}}))
+        lConsignmentID = dbc.Identity
+        Dim colParameters As New Hashtable From {{"@ConsignmentID", lConsignmentID}, {"@StatusID", lStatusID}, {"@InActual", iInActual}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [StatusID], [InActualFlag]) VALUES (@ConsignmentID, @StatusID, @InActual)", colParameters))
+        Return dbc.Identity
+    End Function
+
+    Private Shared Function NewManifest(ByVal typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber]) VALUES ('M1')"))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    Private Shared Function Row(ByVal typConnection As clsConnectionVars, ByVal sSQL As String) As DataRow
+        Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
+        Return Assert.Single(ds.Tables(0).Rows.Cast(Of DataRow)())
+    End Function
+
+    <Fact>
+    Public Sub PickupConsignmentPutOnManifestIsScheduled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPickupID As Long = SeedStatus(typConnection, "PICKUP", e_TrackingStatus.Pickup)
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", e_TrackingStatus.Scheduled)
+        Dim lConsignmentID As Long
+        Dim lPlanningID As Long = SeedPlanning(typConnection, "CN000001", lPickupID, 0, lConsignmentID)
+        Dim lManifestID As Long = NewManifest(typConnection)
+
+        Assert.True(clsTMS_Manifest.SetConsignmentToManifest(1, lPlanningID, lManifestID, 0, e_ManifestType.Pickup, New clsTrackingParams(typConnection), typConnection))
+
+        Dim rLine As DataRow = Row(typConnection, "SELECT * FROM [TMS_ManifestLine]")
+        Assert.Equal(lManifestID, CLng(rLine("ManifestID")))
+        Assert.Equal(lConsignmentID, CLng(rLine("ConsignmentID")))
+        Assert.Equal(lPickupID, CLng(rLine("LineStatusID")))
+        Assert.Equal(1, CInt(rLine("OrderPosition")))
+        Assert.Equal(lPlanningID, CLng(rLine("PrevPlanningID")))
+        Assert.Equal(CInt(e_ManifestType.Pickup), CInt(rLine("ManifestType")))
+        Dim rPlanning As DataRow = Row(typConnection, "SELECT * FROM [TMS_ConsignmentPlanning]")
+        Assert.Equal(lScheduledID, CLng(rPlanning("StatusID")))
+        Assert.Equal(1, CInt(rPlanning("OutProposedFlag")))
+        Assert.Equal(1, CInt(Row(typConnection, "SELECT [BulkSlipPrintNeededFlag] FROM [TMS_Manifest]")(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DeliveryItemGoesOnOnceAndTakesItsSlot()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lActiveID As Long = SeedStatus(typConnection, "ACTIVE", e_TrackingStatus.Active)
+        Dim typParams As New clsTrackingParams(typConnection)
+        Dim lFirstConsignmentID, lSecondConsignmentID As Long
+        Dim lFirstID As Long = SeedPlanning(typConnection, "CN000001", lActiveID, 1, lFirstConsignmentID)
+        Dim lSecondID As Long = SeedPlanning(typConnection, "CN000002", lActiveID, 1, lSecondConsignmentID)
+        Dim lManifestID As Long = NewManifest(typConnection)
+
+        Assert.True(clsTMS_Manifest.SetConsignmentToManifest(1, lFirstID, lManifestID, 0, e_ManifestType.Delivery, typParams, typConnection))
+        ' Once proposed out, the item's in no longer outnumbers its out: a second add writes nothing.
+        Assert.True(clsTMS_Manifest.SetConsignmentToManifest(1, lFirstID, lManifestID, 0, e_ManifestType.Delivery, typParams, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [TMS_ManifestLine]").Tables(0).Rows.Count)
+        ' A new item at the same position takes the slot; the line already there moves down.
+        Assert.True(clsTMS_Manifest.SetConsignmentToManifest(1, lSecondID, lManifestID, 0, e_ManifestType.Delivery, typParams, typConnection))
+
+        Assert.Equal(2, CInt(Row(typConnection, "SELECT [OrderPosition] FROM [TMS_ManifestLine] WHERE [ConsignmentID] = " & lFirstConsignmentID)(0)))
+        Assert.Equal(1, CInt(Row(typConnection, "SELECT [OrderPosition] FROM [TMS_ManifestLine] WHERE [ConsignmentID] = " & lSecondConsignmentID)(0)))
+        ' Delivery leaves the item's status as it was.
+        Assert.Equal(lActiveID, CLng(Row(typConnection, "SELECT [StatusID] FROM [TMS_ConsignmentPlanning] WHERE [ID] = " & lSecondID)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TrackAndTraceTellsDepotThenTransitThenDelivered()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [ML_Messages] ([LanguageID], [Code], [Message]) VALUES (1, 'TrackAndTrace_Depot', 'At {0}'), (1, 'TrackAndTrace_InTransit', 'In transit to {0}'), (1, 'TrackAndTrace_Delivered', 'Delivered')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRACKING_LOCATION', 'DEPOT', 'Depot', 3)"))
+        Dim lDepotLocationID As Long = dbc.Identity
+        Dim lReadyID As Long = SeedStatus(typConnection, "READY", e_TrackingStatus.Ready)
+        Dim lActiveID As Long = SeedStatus(typConnection, "ACTIVE", e_TrackingStatus.Active)
+        Dim lDeliveredID As Long = SeedStatus(typConnection, "DELIVERED", e_TrackingStatus.Delivered)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'SYDNEY')"))
+        Dim lSydneyID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'MELBOURNE DEPOT')"))
+        Dim lMelbourneID As Long = dbc.Identity
+        Dim lConsignmentID As Long
+        Dim lPlanningID As Long = SeedPlanning(typConnection, "CN000001", lReadyID, 1, lConsignmentID)
+        Dim colPlanning As New Hashtable From {{"@TypeID", lDepotLocationID}, {"@DepotID", lSydneyID}, {"@ID", lPlanningID}}
+        Assert.True(dbc.ExecSQL("UPDATE [TMS_ConsignmentPlanning] SET [LocationReferenceTypeID] = @TypeID, [LocationReferenceID] = @DepotID WHERE [ID] = @ID", colPlanning))
+
+        ' Sitting at a depot whose name lacks the word, the word is added.
+        Assert.Equal("At Sydney Depot", clsConsignmentPlanning.GetConsignmentCurrentTrackingDescription(lConsignmentID, typConnection))
+
+        ' An active line on a manifest between two depots: in transit to the manifest's destination.
+        Dim colManifest As New Hashtable From {{"@FromID", lSydneyID}, {"@ToID", lMelbourneID}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber], [FromDepotID], [ToDepotID]) VALUES ('S00001', @FromID, @ToID)", colManifest))
+        Dim colLine As New Hashtable From {{"@ManifestID", dbc.Identity}, {"@ConsignmentID", lConsignmentID}, {"@StatusID", lActiveID}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [LineStatusID]) VALUES (@ManifestID, @ConsignmentID, @StatusID)", colLine))
+        Assert.Equal("In transit to Melbourne Depot", clsConsignmentPlanning.GetConsignmentCurrentTrackingDescription(lConsignmentID, typConnection))
+
+        ' Off the manifest, with one of two planning rows delivered, the consignment is delivered.
+        Assert.True(dbc.ExecSQL("DELETE FROM [TMS_ManifestLine]"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [StatusID], [InActualFlag]) VALUES (@ConsignmentID, @StatusID, 1)", New Hashtable From {{"@ConsignmentID", lConsignmentID}, {"@StatusID", lDeliveredID}}))
+        Assert.Equal("Delivered", clsConsignmentPlanning.GetConsignmentCurrentTrackingDescription(lConsignmentID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
