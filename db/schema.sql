@@ -3427,7 +3427,9 @@ CREATE TABLE [WMS_Package] (
     [IsDespatched] INT NOT NULL DEFAULT 0,
     [IsReserved] INT NOT NULL DEFAULT 0,
     [InStocktake] INT NOT NULL DEFAULT 0,
-    [PrincipalID] INT NOT NULL DEFAULT 0
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [IncludeSlipsheet] INT NOT NULL DEFAULT 0
 )
 GO
 
@@ -3910,7 +3912,65 @@ CREATE TABLE [FMS_CreditorPaymentsHeader] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [ChequeID] INT NOT NULL DEFAULT 0,
     [ReconciliatedFlag] INT NOT NULL DEFAULT 0,
-    [CreditReconcileFlag] INT NOT NULL DEFAULT 0
+    [CreditReconcileFlag] INT NOT NULL DEFAULT 0,
+    [PaymentNo] NVARCHAR(50) NULL,
+    [FolioNo] NVARCHAR(50) NULL,
+    [PaymentDate] DATETIME NULL,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [PaymentReference] NVARCHAR(255) NULL,
+    [PaymentMethodID] INT NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [BulkPaymentID] INT NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [UnallocatedCash] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UnallocatedAdjustment] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BatchReferenceNo] NVARCHAR(255) NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [AutoCalculateFlag] INT NOT NULL DEFAULT 0,
+    [RemittancePrinted] INT NOT NULL DEFAULT 0,
+    [VoucherPrinted] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+-- A creditor payment's lines: each pays AmountPaid off one document (DocRefTypeID, DocRefID).
+CREATE TABLE [FMS_CreditorPaymentsLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorPaymentsHeaderID] INT NOT NULL DEFAULT 0,
+    [DocRefTypeID] INT NOT NULL DEFAULT 0,
+    [DocRefID] INT NOT NULL DEFAULT 0,
+    [AmountPaid] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [WithholdingTaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Adjustments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PaymentReference] NVARCHAR(255) NULL
+)
+GO
+-- The creditors' ledger: each posting against a document, with its running opening and closing balance.
+CREATE TABLE [FMS_CreditorTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TransactionTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentReferenceID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [OriginalDate] DATETIME NULL,
+    [RecordDate] DATETIME NULL,
+    [TransactionDate] DATETIME NULL,
+    [TransactionAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DueDate] DATETIME NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [OriginalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OpeningBalanceAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ClosingBalanceAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PaymentTypeID] INT NOT NULL DEFAULT 0,
+    [PaymentReferenceID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID_FullyPaid_Allocated] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL,
+    [AutoAllocation] INT NOT NULL DEFAULT 0,
+    [IsReversed] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_PromptPayment] (
@@ -3999,4 +4059,797 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PUT_AWAY_STATUS', 'CAN', 'Cancelled', 2)
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PUT_AWAY_STATUS', 'ACT', 'Actioned', 3)
+GO
+CREATE TABLE [TimeZone] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TimeZoneID] NVARCHAR(100) NULL,
+    [Offset] FLOAT NOT NULL DEFAULT 0,
+    [DSTUsedFlag] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TimeZoneDSTDate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TimeZoneID] INT NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_WorkDiary] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [CasualName] NVARCHAR(100) NULL,
+    [DiaryDate] DATETIME NULL,
+    [SecurityNo] NVARCHAR(50) NULL,
+    [BookStateID] INT NOT NULL DEFAULT 0,
+    [TimeZoneID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [BFMFlag] INT NOT NULL DEFAULT 0,
+    [PreTripCheckFlag] INT NOT NULL DEFAULT 0,
+    [CheckTime] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TotalWorkHours] FLOAT NOT NULL DEFAULT 0,
+    [TotalRestHours] FLOAT NOT NULL DEFAULT 0,
+    [TotalNightHours] FLOAT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [BreachFlag] INT NOT NULL DEFAULT 0,
+    [CompBreachFlag] INT NOT NULL DEFAULT 0,
+    [HasValidated] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_WorkDiaryLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkDiaryID] INT NOT NULL DEFAULT 0,
+    [LineTime] DATETIME NULL,
+    [Location] NVARCHAR(255) NULL,
+    [Odometer] FLOAT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [RegistrationNo] NVARCHAR(50) NULL,
+    [TripPlanID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [WorkingFlag] INT NOT NULL DEFAULT 0,
+    [BreachFlag] INT NOT NULL DEFAULT 0,
+    [CompBreachFlag] INT NOT NULL DEFAULT 0,
+    [RuleID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [PreTripAnswerID] INT NOT NULL DEFAULT 0,
+    [NonCompReasonID] INT NOT NULL DEFAULT 0,
+    [GPSWorkingFlag] INT NOT NULL DEFAULT 0,
+    [GPSLocation] NVARCHAR(255) NULL,
+    [GPSOdometer] FLOAT NOT NULL DEFAULT 0,
+    [ManualEditFlag] INT NOT NULL DEFAULT 0,
+    [GPSLineStartTime] DATETIME NULL,
+    [GPSLineEndTime] DATETIME NULL,
+    [GPSLineType] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_PreTripAnswer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AnswerTime] DATETIME NULL,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [SignatureImage] VARBINARY(MAX) NULL
+)
+GO
+CREATE TABLE [TMS_PreTripAnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [AnswerValue] INT NOT NULL DEFAULT 0,
+    [PreTripAnswerID] INT NOT NULL DEFAULT 0,
+    [GPSAnswerValue] NVARCHAR(50) NULL,
+    [ManualEditFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_TripPlanActLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TripPlanID] INT NOT NULL DEFAULT 0,
+    [LineTime] DATETIME NULL,
+    [CompliesFlag] INT NOT NULL DEFAULT 1,
+    [CompCompliesFlag] INT NOT NULL DEFAULT 1,
+    [BreachTime] DATETIME NULL,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [RuleID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Creditor (supplier) invoices (clsCreditorInvoice): numbered by the AUTO_NUMBER CREDITOR_INVOICE (and its kin
+-- by AdjustNoteFlag) when _AutoInvoiceNo; their GL distributions and linked containers.
+CREATE TABLE [FMS_CreditorInvoice] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceNo] NVARCHAR(50) NULL,
+    [InvoiceRef] NVARCHAR(255) NULL,
+    [AdjustNoteFlag] INT NOT NULL DEFAULT 0,
+    [AdjustNoteInvoiceID] INT NOT NULL DEFAULT 0,
+    [InvoiceUpdated] INT NOT NULL DEFAULT 0,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [BasCategoryID] INT NOT NULL DEFAULT 0,
+    [DocReferenceID] INT NOT NULL DEFAULT 0,
+    [DocReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Discount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NettAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BasGSTFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(4000) NULL,
+    [InvoiceDoc] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [InvoiceDate] DATETIME NULL,
+    [DueDate] DATETIME NULL,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [FlagField3] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [RecipientCreated] INT NOT NULL DEFAULT 0,
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderNo_FreeText] NVARCHAR(255) NULL,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [DoNotBackCalcTax] INT NOT NULL DEFAULT 0,
+    [InvoicePrinted] INT NOT NULL DEFAULT 0,
+    [DoNotApplyTax] INT NOT NULL DEFAULT 0,
+    [PaymentApprovedFlag] INT NOT NULL DEFAULT 0,
+    [ApprovedByID] INT NOT NULL DEFAULT 0,
+    [WhenApproved] DATETIME NULL,
+    [IsNegativeGSTFree] INT NOT NULL DEFAULT 0,
+    [PaymentHoldID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorInvoiceDist] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorInvoiceID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ForeignAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [TaxInclAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorInvoiceContainer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorInvoiceID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ContainerNo] NVARCHAR(255) NULL
+)
+GO
+-- The invoice statuses (NumField1 holds eInvoiceStatus); clsInvoiceStatus keeps their IDs for the whole process.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_STATUS', 'ENT', 'Entered', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_STATUS', 'UPD', 'Updated', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_STATUS', 'DIS', 'Distributed', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_STATUS', 'CAN', 'Cancelled', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_STATUS', 'RES', 'Reserved', 4)
+GO
+
+CREATE TABLE [FML_FMWorkCentre] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormulaID] INT NULL, [WorkCentreID] INT NULL, [MinQuantity] FLOAT NULL, [MaxQuantity] FLOAT NULL,
+    [DefaultQuantity] FLOAT NULL, [Active] INT NULL, [Lastupdated] DATETIME NULL, [LastUserID] INT NULL,
+    [IsDefault] INT NULL, [CapacityUOMID] INT NULL
+)
+GO
+
+CREATE TABLE [FML_ProcedureFinProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProcedureID] INT NULL, [ProductID] INT NULL, [LabourHours] FLOAT NULL, [OverheadHours] FLOAT NULL,
+    [NumberOfPersons] FLOAT NULL, [UnitsPerHour] FLOAT NULL, [UnitsPerShift] FLOAT NULL
+)
+GO
+
+CREATE TABLE [UnavailableDates] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NULL, [DateDayUnavail] DATETIME NULL, [WorkCentreID] INT NULL, [ShiftID] INT NULL,
+    [UnavailReasonID] INT NULL, [PercentDayUnavail] FLOAT NULL, [EnteredByID] INT NULL, [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NULL, [LastUpdated] DATETIME NULL, [Active] INT NULL, [TypeID] INT NULL,
+    [SenderDepotID] INT NULL, [ReceiverDepotID] INT NULL, [DebtorID] INT NULL, [SenderReceiverID] INT NULL
+)
+GO
+
+CREATE TABLE [FML_BatchCardPlan] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchPlanHeaderID] INT NULL, [WarehouseID] INT NULL, [TopMostMasterBatchID] INT NULL, [DependencyDepth] INT NULL,
+    [BatchCardID] INT NULL, [WorkCentreID] INT NULL, [ShiftID] INT NULL, [BatchDateTime] DATETIME NULL,
+    [ShiftStartDate] DATETIME NULL, [DurationHours] FLOAT NULL, [Quantity] FLOAT NULL, [UOMID] INT NULL
+)
+GO
+CREATE TABLE [CustomerOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPickupFlag] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [DestinationManAddress] INT NOT NULL DEFAULT 0,
+    [DestinationName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [DestinationContactName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationTelephoneNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [OperationalStatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
+    [AllowPartialBackorders] INT NOT NULL DEFAULT 0,
+    [Operator] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UserDefined1] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UserDefined2] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UserDefined3] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UserDefined4] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LastUpdated] DATETIME NULL,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [ConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [OrderImported] INT NOT NULL DEFAULT 0,
+    [DeliveryRequired] INT NOT NULL DEFAULT 0,
+    [IsImported] INT NOT NULL DEFAULT 0,
+    [BulkPickSlipID] INT NOT NULL DEFAULT 0,
+    [ExternalOrderType] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ExternalInvoiceStatus] NVARCHAR(255) NOT NULL DEFAULT '',
+    [JobReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [PickedByUserID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [CustomerDocRef] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ConfirmationFileTypeID] INT NOT NULL DEFAULT 0,
+    [AllItemsScanned] INT NOT NULL DEFAULT 0,
+    [ImportFileName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [GradedStockOnly] INT NOT NULL DEFAULT 0,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [EDIPODResponseRequired] INT NOT NULL DEFAULT 0,
+    [EDIPODResponseSent] INT NOT NULL DEFAULT 0,
+    [PickSlipPrintCount] INT NOT NULL DEFAULT 0,
+    [DespatchPrintCount] INT NOT NULL DEFAULT 0,
+    [SpecialRequirements] INT NOT NULL DEFAULT 0,
+    [ReleaseForPicking] INT NOT NULL DEFAULT 0,
+    [WasPicked] INT NOT NULL DEFAULT 0,
+    [OriginalDeliveryDate] DATETIME NULL,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [SubcontractorChargeAccountID] INT NOT NULL DEFAULT 0,
+    [SubcontractorCalcAccountID] INT NOT NULL DEFAULT 0,
+    [ConsignmentDebtorID] INT NOT NULL DEFAULT 0,
+    [OrderExportedFlag] INT NOT NULL DEFAULT 0,
+    [NeedsReAllocationFlag] INT NOT NULL DEFAULT 0,
+    [EDIResponsePrincipalWH] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PickDateWanted] DATETIME NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [TrackingNumber] NVARCHAR(255) NOT NULL DEFAULT ''
+)
+GO
+CREATE TABLE [CustomerOrderLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BackOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineCompleted] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargingMethodID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FixedChargeAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargingUOMID] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Discount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [ConsolidPickingSlipID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscPercentage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TransactionRequestID] INT NOT NULL DEFAULT 0,
+    [OrderedBarcode] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderedPackQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ShortStockFlag] INT NOT NULL DEFAULT 0,
+    [PickedByUserID] INT NOT NULL DEFAULT 0,
+    [CustomerLineRef] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerLineNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPONumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerProductNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerOrderedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyAllocated] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DeliberateZeroPickFlag] INT NOT NULL DEFAULT 0,
+    [CustomerOrderedProductCode] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ManualOverride] INT NOT NULL DEFAULT 0,
+    [OrigCustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [RequireSlipsheet] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [CustomerOrderBatchDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [SerialBatchID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyAllocated] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargingUOMID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PickedFlag] INT NOT NULL DEFAULT 0,
+    [ScannedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [CustomerOrderExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ChargePriority] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ManualOverride] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [AutoPopulated] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedByContext] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [CustomerOrderPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [CreatedAfterDespatch] INT NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE [WMS_ProductBatch] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NOT NULL DEFAULT '',
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [InStockFlag] INT NOT NULL DEFAULT 0,
+    [TransactionDate] DATETIME NULL,
+    [AuthorisedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+
+
+CREATE TABLE [FML_MasterBatch] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchNumber] NVARCHAR(20) NULL, [Notes] NVARCHAR(MAX) NULL
+)
+GO
+-- The GL chart: a [FMS_GL_Account] joins an account ([FMS_Account], names by language in [FMS_Account_ML]);
+-- [FMS_GL_Location] the GL locations (names by language in [FMS_GL_Location_ML]).
+CREATE TABLE [FMS_GL_Location] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [FMS_GL_Location_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [FMS_GL_Account] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GL_AccountNo] NVARCHAR(255) NULL,
+    [AccountID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_Account] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AccountName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [FMS_Account_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FMS_AccountID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [AccountName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [RouteHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [FleetLink] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [AuditLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SourceEnum] INT NOT NULL DEFAULT 0,
+    [ActionEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceCode] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Description] NVARCHAR(4000) NOT NULL DEFAULT '',
+    [SourcePCName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SourceIPAddress] NVARCHAR(255) NOT NULL DEFAULT '',
+    [AuditLogStandardMessageID] INT NOT NULL DEFAULT 0,
+    [VersionNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LangID] INT NOT NULL DEFAULT 0,
+    [AuditTime] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_Job] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ActivePickJobID] INT NOT NULL DEFAULT 0,
+    [ActualAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ActualHoursEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ActualHours] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [BudgetAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BudgetHours] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChassisID] INT NOT NULL DEFAULT 0,
+    [CompletedQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CreditFinishedGoods] INT NOT NULL DEFAULT 0,
+    [DateCompleted] DATETIME NULL,
+    [DateEntered] DATETIME NULL,
+    [DateRequired] DATETIME NULL,
+    [DebitMaterial] INT NOT NULL DEFAULT 0,
+    [Drawing] NVARCHAR(255) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [ExternalJobID] INT NOT NULL DEFAULT 0,
+    [FGWarehouseID] INT NOT NULL DEFAULT 0,
+    [JobDate] DATETIME NULL,
+    [JobNumber] NVARCHAR(255) NULL,
+    [LabourRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LastCompletionDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL,
+    [OriginalQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OutstandingQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ParentJobID] INT NOT NULL DEFAULT 0,
+    [PickedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PrintVersion] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductionSequence] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [RequestCompletionDate] DATETIME NULL,
+    [RequestCompletionUserID] INT NOT NULL DEFAULT 0,
+    [RequestCompletion] INT NOT NULL DEFAULT 0,
+    [RequireDateRecalc] INT NOT NULL DEFAULT 0,
+    [RoutingID] INT NOT NULL DEFAULT 0,
+    [RunJobSequence] INT NOT NULL DEFAULT 0,
+    [RunNumber] INT NOT NULL DEFAULT 0,
+    [RunReference] NVARCHAR(255) NULL,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [ScheduledFinishDate] DATETIME NULL,
+    [ScheduledStartDate] DATETIME NULL,
+    [SpecialJobFlag] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [TopMostJobID] INT NOT NULL DEFAULT 0,
+    [TotalExternalProcCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalLabourCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalMaterialCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalOverheadCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UseParentWorkCentre] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [isRunReleased] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_JobProcess] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [OtherBOMID] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [TopLevel] INT NOT NULL DEFAULT 0,
+    [SortingPosition] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [Level] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OtherBOMName] NVARCHAR(255) NULL,
+    [DebitAssemblyOnly] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [IsAddedProduct] INT NOT NULL DEFAULT 0,
+    [ReplaceProductID] INT NOT NULL DEFAULT 0,
+    [AppliedToSubJobID] INT NOT NULL DEFAULT 0,
+    [ExpectedBinID] INT NOT NULL DEFAULT 0,
+    [ExpectedQtyToPick] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExpectedStockDate] DATETIME NULL,
+    [ReplenIsManual] INT NOT NULL DEFAULT 0,
+    [ReplenishMethodID] INT NOT NULL DEFAULT 0,
+    [WastagePercentApplied] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OriginalProductID] INT NOT NULL DEFAULT 0,
+    [SubstituteProductColourObjectID] INT NOT NULL DEFAULT 0,
+    [ApplyProductGrainOrientation] INT NOT NULL DEFAULT 0,
+    [BOMProcessID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_JobOperation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OperationNo] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [OperationDesc] NVARCHAR(255) NULL,
+    [SetupHours] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FabricationHours] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ActualSetupHours] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ActualFabHours] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [BOMNodeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL,
+    [RoutingOpID] INT NOT NULL DEFAULT 0,
+    [ProcessUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProcessTotalCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL,
+    [ActualHours] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OperationStatusID] INT NOT NULL DEFAULT 0,
+    [BlockText] NVARCHAR(255) NULL,
+    [OriginalProductID] INT NOT NULL DEFAULT 0,
+    [WastagePercentApplied] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MoveTo] NVARCHAR(255) NULL,
+    [DrawingReference] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [CommonNumber] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocNumber] NVARCHAR(255) NULL,
+    [WhenGenerated] DATETIME NULL
+)
+GO
+CREATE TABLE [CustomerOrderImportExceptions] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderImportExceptionTypeID] INT NOT NULL DEFAULT 0,
+    [ErrorMessage] NVARCHAR(4000) NOT NULL DEFAULT '',
+    [FileName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [RawDataLine] NVARCHAR(4000) NOT NULL DEFAULT '',
+    [IsExceptionCleared] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL
+)
+GO
+-- Debtor journals (clsDebtorJournal): an amount put on a debtor's account, posted by clsDebtorJournalUpdate
+-- into the debtors' ledger and the debtor's monthly and yearly movements.
+CREATE TABLE [FMS_DebtorJournal] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JournalNo] NVARCHAR(50) NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [JournalUpdated] INT NOT NULL DEFAULT 0,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [JournalDate] DATETIME NULL,
+    [DueDate] DATETIME NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_DebtorMonthlyMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [MTDInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDCredits] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDSettlementDiscounts] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDReceipts] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDJournals] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDSales] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDAdjustments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDWithholdingTax] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_DebtorYearlyMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [GLYearID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [YTDInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDCredits] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDSettlementDiscounts] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDReceipts] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDJournals] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDSales] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDAdjustments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDWithholdingTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CurrentBalance] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- GL financial years (clsGL_Year), names by language in [FMS_GL_Year_ML].
+CREATE TABLE [FMS_GL_Year] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL,
+    [NoOfPeriods] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [UseThaiYear] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_GL_Year_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FMS_GL_YearID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL
+)
+GO
+-- The journal statuses (NumField1: 0 Entered, 1 Cancelled, 2 Updated, 3 Distributed); clsJournalStatus keeps their IDs for the whole process.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('JOURNAL_STATUS', 'ENT', 'Entered', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('JOURNAL_STATUS', 'CAN', 'Cancelled', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('JOURNAL_STATUS', 'UPD', 'Updated', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('JOURNAL_STATUS', 'DIS', 'Distributed', 3)
+GO
+CREATE TABLE [MFG_JobScrap] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ScrapDate] DATETIME NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ReasonDesc] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [JobID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_JobExtMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [OperationID] INT NOT NULL DEFAULT 0,
+    [ReadyQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OffsiteQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProcessedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SurplusQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DateRequired] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_JobCompleteLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CompleteDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [JobID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_JobPartsUsed] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [PickedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UsedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_JobVariance] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [NewProductID] INT NOT NULL DEFAULT 0,
+    [DateChanged] DATETIME NULL,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ReasonDesc] NVARCHAR(255) NULL,
+    [NewQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DateRequired] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [PrintVersion] INT NOT NULL DEFAULT 0,
+    [VariationType] INT NOT NULL DEFAULT 0,
+    [AmountAllocated] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+-- A creditor's movements by GL period and by GL year, written when its invoices and payments are posted.
+CREATE TABLE [FMS_CreditorMonthlyMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [MTDInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDCredits] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDPayments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDJournals] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDAdjustments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MTDWithholdingTax] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorYearlyMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [GLYearID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [YTDInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDCredits] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDReceipts] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDJournals] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDAdjustments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [YTDWithholdingTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CurrentBalance] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
 GO

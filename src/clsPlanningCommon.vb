@@ -146,19 +146,19 @@ Public Class clsPlanningCommon
             Select Case lStatus
                 ' Status IDs come from clsBatchCardStatusVar and are converted with Val. The cases
                 ' are tried in order, so each case that does not match costs one lookup.
-                Case Val(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Completed, typConnection, ReturnTypes.Value))
+                Case Val(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Completed, typConnection, ReturnTypes.ID))
                     bReturn = False
                     bInProduction = True 'Had a status of completed
 
-                Case Val(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Value))
+                Case Val(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID))
                     'If it was cancelled then it should be in history or be deleted.
                     bReturn = False
 
-                Case Val(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Updated, typConnection, ReturnTypes.Value))
+                Case Val(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Updated, typConnection, ReturnTypes.ID))
                     bReturn = False 'It had a status of Updated. An item with a status of updated can mean only that there are existing Process Schedules
                     bInProduction = True
 
-                Case Val(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection, ReturnTypes.Value))
+                Case Val(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection, ReturnTypes.ID))
                     'So here we need to check to see if there is already work done against the job.
                     'If not then we can change the process and WC assignment
                     If decCompletedQty > 0 Then

@@ -1,6 +1,6 @@
 ' Stands in for SQL Server's reading of a T-SQL batch: splits the batch into statements, reads
 ' IF ... [ELSE ...] for the command to choose a branch, and rewrites, in each statement, only what
-' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM, IDENTITY columns, date parts,
+' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM or with a join, IDENTITY columns, date parts,
 ' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
 ' list, + joining text, UPDATE ... FROM that names its target again, with a join or only an alias). SQLite runs the result.
 
@@ -517,6 +517,24 @@ Friend Module TSqlBatch
     End Sub
 
     ''' <summary>Splits tokens iFrom..iTo at the commas outside parentheses.</summary>
+    ''' <summary>
+    ''' DELETE a FROM T [a] JOIN X ON c WHERE w: SQLite's DELETE takes one table, so the rows go by
+    ''' rowid: DELETE FROM T WHERE rowid IN (SELECT a.rowid FROM T [a] JOIN X ON c WHERE w).
+    ''' </summary>
+    Private Sub RewriteDeleteFrom(lst As List(Of Token), iDelete As Integer)
+        Dim iTarget = NextSignificant(lst, iDelete)
+        If iTarget < 0 OrElse lst(iTarget).IsWord("FROM") OrElse Not (lst(iTarget).Kind = TokenKind.Name OrElse lst(iTarget).Kind = TokenKind.Word) Then Return
+        Dim iFrom = NextSignificant(lst, iTarget)
+        If iFrom < 0 OrElse Not lst(iFrom).IsWord("FROM") Then Return
+        Dim iTable = NextSignificant(lst, iFrom)
+        If iTable < 0 Then Return
+        Dim sTable As String = lst(iTable).Text
+        Dim sTarget As String = lst(iTarget).Text
+        Dim sRest As String = Join(lst, iFrom + 1, lst.Count - 1)
+        lst.RemoveRange(iDelete, lst.Count - iDelete)
+        lst.AddRange(Tokenize("DELETE FROM " & sTable & " WHERE rowid IN (SELECT " & sTarget & ".rowid FROM " & sRest & ")"))
+    End Sub
+
     Private Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
         Dim lstResult As New List(Of List(Of Token))
         Dim lstPart As New List(Of Token)
@@ -546,6 +564,7 @@ Friend Module TSqlBatch
         End If
 
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("UPDATE") Then RewriteUpdateFrom(lst, iFirst)
+        If iFirst >= 0 AndAlso lst(iFirst).IsWord("DELETE") Then RewriteDeleteFrom(lst, iFirst)
 
         Dim i As Integer = 0
         While i < lst.Count

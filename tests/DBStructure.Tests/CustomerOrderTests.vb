@@ -1,0 +1,105 @@
+''' <summary>Customer orders (the warehouse's sales orders): saving an order with its lines and its stock commitment, on the stand-in database.</summary>
+Public Class CustomerOrderTests
+
+    ''' <summary>The AUTO_NUMBER parameter CUSTOMER_ORDER that numbers customer orders: table, column, prefix, digits and starting number.</summary>
+    Private Shared Sub AddOrderNumbering(ByVal typConnection As clsConnectionVars)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CUSTOMER_ORDER', 'Customer Order', 'CustomerOrder', 'OrderNo', 'CO', '', 6, 1)"))
+    End Sub
+
+    ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an order's address calls no geocoder.</summary>
+    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
+                                                       New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Return typConnection
+    End Function
+
+    ''' <summary>A CUSTOMER_ORDER_PHYSICAL_STATUS parameter (NumField1 holds eCustOrdPhysicalStatus); returns its ID.</summary>
+    Private Shared Function AddOrderStatus(ByVal typConnection As clsConnectionVars, ByVal eStatus As eCustOrdPhysicalStatus) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CUSTOMER_ORDER_PHYSICAL_STATUS', @Code, @Code, @Status)", New Hashtable From {{"@Code", eStatus.ToString()}, {"@Status", CInt(eStatus)}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A stock row of product 31 of principal 3 in warehouse 4; returns its ID.</summary>
+    Private Shared Function AddStockRow(ByVal typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (3, 31, 4, 500)"))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>The carton (a UOM parameter) of product 31, 12 stock units; returns its ProdAltUOM ID.</summary>
+    Private Shared Function AddCartonUOM(ByVal typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('UOM', 'CTN', 'Carton')"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [Description], [ConversionQty]) VALUES (31, @UOMID, 'Carton', 12)", New Hashtable From {{"@UOMID", typConnection.dbcConnector.Identity}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A new order of principal 3 for customer 12 from warehouse 4 with one line of product 31: 5 cartons of 12.</summary>
+    Private Shared Function NewCustomerOrder(ByVal lStatusID As Long, ByVal lCartonID As Long) As cls_CustomerOrder
+        Dim typOrder As New cls_CustomerOrder With {.OrderDate = New Date(2026, 7, 1), .PrincipalID = 3, .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4, .OperationalStatusID = lStatusID,
+                                                    .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
+        typOrder.CustomerOrderLines.Add(New cls_CustomerOrderLine With {.LineNumber = "1", .ProductID = 31, .QtyOrdered = 5, .ProductUOMID = lCartonID})
+        Return typOrder
+    End Function
+
+    <Fact>
+    Public Sub SavedCustomerOrderIsNumberedAndCommitsItsStock()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddOrderNumbering(typConnection)
+        Dim lStockID As Long = AddStockRow(typConnection)
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+
+        Dim sOrderNo As String = clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection)
+        Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [CustomerOrderID], [SOHQuantity] FROM [CustomerOrderLine]")
+
+        Assert.Equal("CO000001", sOrderNo)
+        Assert.Equal("CO000001", typConnection.dbcConnector.GetDataSet("SELECT [OrderNo] FROM [CustomerOrder] WHERE [ID] = " & typOrder.ID).Tables(0).Rows(0)(0).ToString())
+        Assert.Equal(1, dtsLines.Tables(0).Rows.Count)
+        Assert.Equal(typOrder.ID, CLng(dtsLines.Tables(0).Rows(0)("CustomerOrderID")))
+        Assert.Equal(60D, CDec(dtsLines.Tables(0).Rows(0)("SOHQuantity")))
+        ' The line's stock quantity is committed against the product of the principal in its warehouse.
+        Assert.Equal(60D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWH] WHERE [ID] = " & lStockID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub UpdatedCustomerOrderMovesItsCommitmentToTheNewQuantity()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddOrderNumbering(typConnection)
+        Dim lStockID As Long = AddStockRow(typConnection)
+        Dim lEnteredID As Long = AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lConfirmedID As Long = AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Confirmed)
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(lEnteredID, AddCartonUOM(typConnection))
+        Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+
+        Dim typRead As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrderAllDetails(typOrder.ID, typConnection)
+        typRead.OperationalStatusID = lConfirmedID
+        typRead.CustomerOrderLines(0).QtyOrdered = 2
+        Assert.True(clsCustomerOrder.UpdateCustomerOrder(typRead, False, False, typConnection))
+        ' The old commitment of 60 is rolled back and the new line's 24 stock units committed in its place.
+        Assert.Equal(24D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWH] WHERE [ID] = " & lStockID).Tables(0).Rows(0)(0)))
+        Assert.Equal(24D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQuantity] FROM [CustomerOrderLine]").Tables(0).Rows.Cast(Of DataRow).Single()(0)))
+        Dim typSaved As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrder(typOrder.ID, typConnection, True)
+        Assert.Equal(lConfirmedID, typSaved.OperationalStatusID)
+        Assert.Equal("CO000001", typSaved.OrderNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DeletedLineIsRemovedAndReleasesItsCommitment()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddOrderNumbering(typConnection)
+        Dim lStockID As Long = AddStockRow(typConnection)
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+
+        Dim typRead As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrderAllDetails(typOrder.ID, typConnection)
+        typRead.CustomerOrderLines(0)._IsDeleted = True
+        Assert.True(clsCustomerOrder.UpdateCustomerOrder(typRead, False, False, typConnection))
+
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [CustomerOrderLine]").Tables(0).Rows.Count)
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWH] WHERE [ID] = " & lStockID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

@@ -1,0 +1,119 @@
+Imports DBConnector
+
+''' <summary>Saving manufacturing jobs with their processes and operations, on the stand-in database.</summary>
+Public Class MfgJobTests
+
+    ''' <summary>Inserts a product row with the given code and returns its ID.</summary>
+    Private Shared Function SeedProduct(typConnection As clsConnectionVars, sCode As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>Adds an MFG_JOB_STATUS row with NumField1 holding the status; returns its ID.</summary>
+    Private Shared Function SeedStatus(typConnection As clsConnectionVars, sCode As String, iValue As Integer) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('MFG_JOB_STATUS', @Code, @Code, @Value, 1)",
+                                                       New Hashtable From {{"@Code", sCode}, {"@Value", iValue}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A scheduled job for 10 of the product, with one process (a part) and one operation on it.</summary>
+    Private Shared Function NewJob(lProductID As Long, lPartID As Long, lStatusID As Long) As cls_MFG_Job
+        Dim typJob As New cls_MFG_Job With {.JobNumber = "JOB-1", .ProductID = lProductID, .Quantity = 10, .OriginalQuantity = 10, .OutstandingQuantity = 10, .StatusID = lStatusID,
+                                            .WarehouseID = 3, .FGWarehouseID = 3, .JobDate = #3/1/2027#, .ScheduledStartDate = #3/2/2027#, .ScheduledFinishDate = #3/5/2027#, .DateRequired = #3/6/2027#}
+        typJob.Processes = {New cls_MFG_BOMProcess With {.ID = 7, .ProductID = lPartID, .Quantity = 4, .SortingPosition = 1}}
+        typJob.OperationLines = {New cls_MFG_JobOperation With {.OperationNo = 10, .OperationDesc = "Cut", .BOMNodeID = 7, .ProductID = lPartID, .Quantity = 4, .SetupHours = 1, .FabricationHours = 2}}
+        Return typJob
+    End Function
+
+    <Fact>
+    Public Sub InsertedJobIsSavedWithItsProcessesAndOperations()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", eMFGJobStatus.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+
+        Assert.True(typJob.ID > 0)
+        ' A supplied number not yet used is kept.
+        Assert.Equal("JOB-1", typJob.JobNumber)
+        Dim rowJob As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [JobNumber], [Quantity], [ParentJobID], [TopMostJobID] FROM [MFG_Job] WHERE [ID] = " & typJob.ID).Tables(0).Rows(0)
+        Assert.Equal("JOB-1", rowJob("JobNumber").ToString())
+        Assert.Equal(10.0, CDbl(rowJob("Quantity")))
+        ' A top job is its own parent and top-most job.
+        Assert.Equal(typJob.ID, CLng(rowJob("ParentJobID")))
+        Assert.Equal(typJob.ID, CLng(rowJob("TopMostJobID")))
+        Dim dtProcess As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ID], [ProductID] FROM [MFG_JobProcess] WHERE [JobID] = " & typJob.ID).Tables(0)
+        Assert.Equal(1, dtProcess.Rows.Count)
+        ' The operation points at the process's new row, not the ID it had before the save.
+        Dim dtOperation As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [BOMNodeID], [OperationDesc] FROM [MFG_JobOperation] WHERE [JobID] = " & typJob.ID).Tables(0)
+        Assert.Equal(1, dtOperation.Rows.Count)
+        Assert.Equal(CLng(dtProcess.Rows(0)("ID")), CLng(dtOperation.Rows(0)("BOMNodeID")))
+        Assert.Equal("Cut", dtOperation.Rows(0)("OperationDesc").ToString())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A released job for 10 of the frame: process 0 is the frame itself, process 1 takes 4 tubes a frame. Stock rows for both in warehouse 3.</summary>
+    Private Shared Function NewReleasedJob(typConnection As clsConnectionVars, ByRef lFrame As Long, ByRef lTube As Long) As cls_MFG_Job
+        Dim lReleasedID As Long = SeedStatus(typConnection, "RELEASED", eMFGJobStatus.Released)
+        lFrame = SeedProduct(typConnection, "FRAME")
+        lTube = SeedProduct(typConnection, "TUBE")
+        For Each lProductID In {lFrame, lTube}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 100)", New Hashtable From {{"@ProductID", lProductID}}))
+        Next
+        Dim typJob As New cls_MFG_Job With {.JobNumber = "JOB-2", .ProductID = lFrame, .Quantity = 10, .OriginalQuantity = 10, .OutstandingQuantity = 10, .StatusID = lReleasedID,
+                                            .WarehouseID = 3, .FGWarehouseID = 3, .JobDate = #3/1/2027#, .ScheduledStartDate = #3/2/2027#, .ScheduledFinishDate = #3/5/2027#}
+        typJob.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .ProductID = lFrame, .Quantity = 1, .SOHQuantity = 1, .TopLevel = 1},
+                            New cls_MFG_BOMProcess With {.ID = 2, .ParentID = 1, .ProductID = lTube, .Quantity = 4, .SOHQuantity = 4, .SortingPosition = 1}}
+        typJob.OperationLines = {}
+        typJob.VarianceLines = {}
+        Return typJob
+    End Function
+
+    ''' <summary>Reads one quantity column of the product's stock row in warehouse 3.</summary>
+    Private Shared Function StockQty(typConnection As clsConnectionVars, lProductID As Long, sColumn As String) As Decimal
+        Return CDec(typConnection.dbcConnector.GetDataSet("SELECT [" & sColumn & "] FROM [WMS_ProdWH] WHERE [WarehouseID] = 3 AND [ProductID] = " & lProductID).Tables(0).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub ReleasedJobPutsItsProductOnOrderAndCommitsItsMaterials()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = NewReleasedJob(typConnection, lFrame, lTube)
+
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+
+        Assert.Equal(10D, StockQty(typConnection, lFrame, "MFGOnOrderQty"))
+        Assert.Equal(40D, StockQty(typConnection, lTube, "MFGCommittedQty"))
+        ' The frame is the job's own product, not one of its materials.
+        Assert.Equal(0D, StockQty(typConnection, lFrame, "MFGCommittedQty"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub UpdatedJobReplacesItsCommitmentsWithTheNewQuantity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = NewReleasedJob(typConnection, lFrame, lTube)
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        ' As the job was saved: released, 10 outstanding, in warehouse 3.
+        typJob._PreviousStatusID = typJob.StatusID
+        typJob._PreviousOutstanding = 10
+        typJob._PreviousWarehouseID = 3
+        typJob._PreviousFGWarehouseID = 3
+        typJob.Quantity = 6
+        typJob.OutstandingQuantity = 6
+
+        Assert.True(clsJob.UpdateMFG_Job(typJob, False, Nothing, Nothing))
+
+        Assert.Equal(6.0, CDbl(typConnection.dbcConnector.GetDataSet("SELECT [Quantity] FROM [MFG_Job] WHERE [ID] = " & typJob.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal(6D, StockQty(typConnection, lFrame, "MFGOnOrderQty"))
+        Assert.Equal(24D, StockQty(typConnection, lTube, "MFGCommittedQty"))
+        ' The processes are written afresh, not added to the old ones.
+        Assert.Equal(2, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [MFG_JobProcess] WHERE [JobID] = " & typJob.ID).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

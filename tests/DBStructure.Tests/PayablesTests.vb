@@ -1,0 +1,336 @@
+''' <summary>Payables: saving a creditor (supplier) invoice, updating it into the creditors' ledger and paying it; and posting a debtor journal; on the stand-in database.</summary>
+Public Class PayablesTests
+
+    ''' <summary>Adds a Param row and returns its ID.</summary>
+    Private Shared Function AddParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal dNumField1 As Decimal) As Long
+        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num", dNumField1}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Num)", colParameters))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, 4 digits, starting at 1.</summary>
+    Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String)
+        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', 4, 1)", colParameters))
+    End Sub
+
+    ''' <summary>Adds a creditor and returns its ID.</summary>
+    Private Shared Function AddCreditor(ByVal typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>A supplier invoice of 100.00 plus 10.00 tax, distributed to two GL accounts.</summary>
+    Private Shared Function NewInvoice(ByVal lCreditorID As Long) As cls_FMS_CreditorInvoice
+        Dim typInvoice As New cls_FMS_CreditorInvoice With {.CreditorID = lCreditorID, .InvoiceRef = "SUP-881", .InvoiceDate = #3/5/2026#, .DueDate = #4/4/2026#,
+            .GrossAmount = 110, .TaxAmount = 10, .NettAmount = 100, .ExchangeRate = 1, ._AutoInvoiceNo = True}
+        typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .Description = "Freight", .Amount = 100},
+                                           New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 22, .Description = "GST", .Amount = 10}}
+        Return typInvoice
+    End Function
+
+    <Fact>
+    Public Sub NewCreditorInvoiceIsNumberedAndSavedWithItsDistributions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+        Dim lCreditorID As Long = AddCreditor(typConnection)
+        Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(lCreditorID)
+
+        Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+        Dim typRead As cls_FMS_CreditorInvoice = clsCreditorInvoice.GetFMS_CreditorInvoice(typInvoice.ID, typConnection, False, True)
+
+        Assert.Equal("CI0001", typRead.InvoiceNo)
+        Assert.Equal("SUP-881", typRead.InvoiceRef)
+        Assert.Equal(110D, CDec(typRead.GrossAmount))
+        Assert.Equal(#4/4/2026#, typRead.DueDate)
+        Assert.Equal(clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Entered, typConnection), typRead.StatusID)
+        Assert.Equal("Bolt Supplies", typRead._Creditor.Name)
+        Assert.Equal(2, typRead.InvoiceDistributions.Length)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorInvoiceDist] WHERE [CreditorInvoiceID] = " & typInvoice.ID).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Saves an invoice of 110.00 to a new creditor owed 110.00 and posts it to the creditor's ledger; returns the invoice.</summary>
+    Private Shared Function PostedInvoice(ByVal typConnection As clsConnectionVars, ByVal lInvoiceDocTypeID As Long, ByVal lPeriodID As Long, ByRef lCreditorID As Long) As cls_FMS_CreditorInvoice
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [CurrentBalance]) VALUES ('C001', 'Bolt Supplies', 110)"))
+        lCreditorID = typConnection.dbcConnector.Identity()
+        Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(lCreditorID)
+        Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+        Dim colParameters As New Hashtable From {{"@DocType", lInvoiceDocTypeID}, {"@InvoiceID", typInvoice.ID}, {"@CreditorID", lCreditorID}, {"@PeriodID", lPeriodID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorTransaction] ([DocumentTypeID], [DocumentReferenceID], [CreditorID], [RecordDate], [TransactionAmount], [GLPeriodID], [OriginalAmount], [OpeningBalanceAmount], [ClosingBalanceAmount]) " &
+                                                       "VALUES (@DocType, @InvoiceID, @CreditorID, '2026-03-05', 110, @PeriodID, 110, 0, 110)", colParameters))
+        Return typInvoice
+    End Function
+
+    <Fact>
+    Public Sub CommittedPaymentIsNumberedAndSettlesTheInvoiceInTheCreditorsLedger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+        AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
+        Dim lPaymentTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
+        Const lPeriodID As Long = 3
+        Dim lCreditorID As Long
+        Dim typInvoice As cls_FMS_CreditorInvoice = PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
+
+        Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/20/2026#, .CreditorID = lCreditorID, .TotalAmount = 110, .PaymentReference = "EFT 7", .ExchangeRate = 1}
+        typPayment.Details = {New cls_FMS_CreditorPaymentsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 110,
+                              ._OpeningBalance = 110, ._ClosingBalance = 0, ._OriginalAmount = 110, ._OriginalDate = #3/5/2026#, ._DueDate = #4/4/2026#}}
+        Dim lPaymentID As Long = clsCreditorPayment.InsertCreditorPayment(typPayment, True, lPeriodID, typConnection)
+
+        Assert.True(lPaymentID > 0)
+        Dim typRead As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
+        Assert.Equal("CP0001", typRead.PaymentNo)
+        Assert.Equal(lPeriodID, typRead.GLPeriodID)
+        Assert.Equal("EFT 7", typRead.PaymentReference)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocRefID], [AmountPaid] FROM [FMS_CreditorPaymentsLines] WHERE [CreditorPaymentsHeaderID] = " & lPaymentID)
+        Assert.Equal(typInvoice.ID, CLng(Assert.Single(dtaLines.Rows)("DocRefID")))
+        ' The payment posts -110 against the invoice, closing it at 0; the invoice's postings, now summing to 0, are marked paid in the latest period.
+        Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [TransactionAmount], [ClosingBalanceAmount], [TransactionTypeID], [PaymentTypeID], [PaymentReferenceID], [GLPeriodID_FullyPaid_Allocated] FROM [FMS_CreditorTransaction] WHERE [DocumentReferenceID] = " & typInvoice.ID & " ORDER BY [ID]")
+        Assert.Equal(2, dtaLedger.Rows.Count)
+        Assert.Equal(-110D, CDec(dtaLedger.Rows(1)("TransactionAmount")))
+        Assert.Equal(0D, CDec(dtaLedger.Rows(1)("ClosingBalanceAmount")))
+        Assert.Equal(lPaymentTxnTypeID, CLng(dtaLedger.Rows(1)("TransactionTypeID")))
+        Assert.Equal(lPaymentDocTypeID, CLng(dtaLedger.Rows(1)("PaymentTypeID")))
+        Assert.Equal(lPaymentID, CLng(dtaLedger.Rows(1)("PaymentReferenceID")))
+        Assert.Equal(lPeriodID, CLng(dtaLedger.Rows(0)("GLPeriodID_FullyPaid_Allocated")))
+        Assert.Equal(0.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Opens GL year 2026 and its period 202603 for every ledger; returns the period's ID and the year's.</summary>
+    Private Shared Function OpenMarch2026(ByVal typConnection As clsConnectionVars, ByRef lYearID As Long) As Long
+        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Year] ([Name], [StartDate], [EndDate], [NoOfPeriods], [LastUpdated]) VALUES ('2026', '2026-01-01', '2026-12-31', 12, '2026-01-01')"))
+        lYearID = typConnection.dbcConnector.Identity()
+        Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = lYearID, .GLPeriod = "202603", .PeriodStartDate = #3/1/2026#, .PeriodEndDate = #3/31/2026#,
+            .PeriodName = "202603", .PeriodShortName = "202603", .PeriodStatusID = lOpenID, .DebtorsReceiptsStatusID = lOpenID, .DebtorsInvoicingStatusID = lOpenID,
+            .CreditorsInvoicesStatusID = lOpenID, .CreditorsPaymentsStatusID = lOpenID, .CreditorStatusID = lOpenID, .DebtorStatusID = lOpenID}
+        Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(typPeriod, typConnection))
+        Return CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_GL_Calendar] WHERE [GLPeriod] = '202603'").Rows(0)("ID"))
+    End Function
+
+    ''' <summary>Saves a 110.00 invoice of a new merchant creditor (no tax records are written for a merchant's invoices), its trade creditors line (GL account 22) of dTradeCreditors.</summary>
+    Private Shared Function MerchantInvoice(ByVal typConnection As clsConnectionVars, ByVal dTradeCreditors As Decimal, ByRef lCreditorID As Long) As cls_FMS_CreditorInvoice
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [IsMerchant], [CurrentBalance]) VALUES ('C001', 'Bolt Supplies', 1, 0)"))
+        lCreditorID = typConnection.dbcConnector.Identity()
+        Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(lCreditorID)
+        typInvoice.NettAmount = 110
+        typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .Description = "Freight", .Amount = 110},
+                                           New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 22, .Description = "Trade creditors", .Amount = dTradeCreditors}}
+        Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+        Return typInvoice
+    End Function
+
+    <Fact>
+    Public Sub PostedDebtorJournalIsMarkedUpdatedAndEntersTheDebtorsLedgerAndMovements()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lYearID As Long
+        Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
+        Dim lJournalTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
+        Dim lJournalDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 0)"))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        Dim colParameters As New Hashtable From {{"@DebtorID", lDebtorID}, {"@StatusID", clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_DebtorJournal] ([JournalNo], [DebtorID], [Amount], [JournalDate], [DueDate], [StatusID], [ExchangeRate]) VALUES ('DJ0001', @DebtorID, 25, '2026-03-12', '2026-04-11', @StatusID, 1)", colParameters))
+        Dim lJournalID As Long = typConnection.dbcConnector.Identity()
+
+        Dim objUpdate As New clsDebtorJournalUpdate(typConnection)
+        Assert.True(objUpdate.UpdateJournal(lJournalID))
+
+        Dim typJournal As cls_FMS_DebtorJournal = clsDebtorJournal.GetFMS_DebtorJournal(lJournalID, typConnection)
+        Assert.Equal(clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection), typJournal.StatusID)
+        Assert.Equal(lPeriodID, typJournal.GLPeriodID)
+        Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID], [TransactionTypeID], [TransactionAmount], [ClosingBalanceAmount], [GLPeriodID] FROM [FMS_DebtorTransaction] WHERE [DocumentReferenceID] = " & lJournalID)
+        Dim rowLedger As DataRow = Assert.Single(dtaLedger.Rows)
+        Assert.Equal(lJournalDocTypeID, CLng(rowLedger("DocumentTypeID")))
+        Assert.Equal(lJournalTxnTypeID, CLng(rowLedger("TransactionTypeID")))
+        Assert.Equal(25D, CDec(rowLedger("ClosingBalanceAmount")))
+        Assert.Equal(lPeriodID, CLng(rowLedger("GLPeriodID")))
+        Assert.Equal(25D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [MTDJournals] FROM [FMS_DebtorMonthlyMovement] WHERE [DebtorID] = " & lDebtorID).Rows(0)(0)))
+        Assert.Equal(25D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [YTDJournals] FROM [FMS_DebtorYearlyMovement] WHERE [GLYearID] = " & lYearID).Rows(0)(0)))
+        Assert.Equal(25.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        ' A journal already posted is not posted twice.
+        Assert.False(New clsDebtorJournalUpdate(typConnection).UpdateJournal(lJournalID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub EditingAnInvoiceNotYetUpdatedRewritesItsDistributions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+        Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(AddCreditor(typConnection))
+        Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+
+        Dim typEdit As cls_FMS_CreditorInvoice = clsCreditorInvoice.GetFMS_CreditorInvoice(typInvoice.ID, typConnection, False, True)
+        typEdit.GrossAmount = 220
+        typEdit.Notes = "Two pallets"
+        typEdit.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .Description = "Freight", .Amount = 220}}
+        Assert.True(clsCreditorInvoice.UpdateFMS_CreditorInvoice(typEdit, typConnection))
+
+        Dim typRead As cls_FMS_CreditorInvoice = clsCreditorInvoice.GetFMS_CreditorInvoice(typInvoice.ID, typConnection, False, True)
+        Assert.Equal("CI0001", typRead.InvoiceNo)
+        Assert.Equal(220D, CDec(typRead.GrossAmount))
+        Assert.Equal("Two pallets", typRead.Notes)
+        Assert.Equal(clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Entered, typConnection), typRead.StatusID)
+        Assert.Equal(220D, CDec(Assert.Single(typRead.InvoiceDistributions).Amount))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PaymentNotCommittedTakesAFolioNumberAndPostsNothingToTheLedger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "PRE_CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "FolioNo", "F")
+        Dim lCreditorID As Long = AddCreditor(typConnection)
+        Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/20/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .ExchangeRate = 1}
+        typPayment.Details = {New cls_FMS_CreditorPaymentsLines With {.DocRefTypeID = 5, .DocRefID = 9, .AmountPaid = 40, ._OpeningBalance = 40}}
+
+        Dim lPaymentID As Long = clsCreditorPayment.InsertCreditorPayment(typPayment, False, 3, typConnection)
+
+        Assert.True(lPaymentID > 0)
+        Dim typRead As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
+        Assert.Equal("F0001", typRead.FolioNo)
+        Assert.Equal("", typRead.PaymentNo)
+        Assert.Equal(0L, typRead.GLPeriodID)
+        Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorPaymentsLines] WHERE [CreditorPaymentsHeaderID] = " & lPaymentID).Rows)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorTransaction]").Rows.Count)
+        Assert.Equal(0.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22; it sets up nothing else.</summary>
+    Private Class TradeCreditorsLedger
+        Implements ClientSpecificInterface.iGeneralLedger
+        Public Function SetTradeCreditor_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeCreditor_GLDetails
+            lGLAccountID = 22
+            Return True
+        End Function
+        Public Function SetTradeCreditors_ByCreditorGroup(lCreditorGroupID As Long, ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeCreditors_ByCreditorGroup
+            Return False
+        End Function
+        Public Function SetForeignTradeCreditor_GLAccountID_GLLocationID(lCurrencyID As Long, ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetForeignTradeCreditor_GLAccountID_GLLocationID
+            Return False
+        End Function
+        Public Function SetCreditorTax_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCreditorTax_GLDetails
+            Return False
+        End Function
+        Public Function SetCreditorDisc_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCreditorDisc_GLDetails
+            Return False
+        End Function
+        Public Function SetCreditorService_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCreditorService_GLDetails
+            Return False
+        End Function
+        Public Function SetCredPayment_WTax_GLAccountID_GLLocationID(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCredPayment_WTax_GLAccountID_GLLocationID
+            Return False
+        End Function
+        Public Function SetCredPayment_AdjParam_GLAccountID_GLLocationID(lAdjustmentTypeID As Long, ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCredPayment_AdjParam_GLAccountID_GLLocationID
+            Return False
+        End Function
+        Public Function SetForeignCurrencyRounding_GLAccountID_GLLocationID(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetForeignCurrencyRounding_GLAccountID_GLLocationID
+            Return False
+        End Function
+        Public Function SetTradeDebtors_GLAccountID_GLLocationID(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeDebtors_GLAccountID_GLLocationID
+            Return False
+        End Function
+        Public Function SetTradeDebtors_ByCustGroup(lCustomerGroupID As Long, ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeDebtors_ByCustGroup
+            Return False
+        End Function
+        Public Function SetForeignTradeDebtors_GLAccountID_GLLocationID(lCurrencyID As Long, ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetForeignTradeDebtors_GLAccountID_GLLocationID
+            Return False
+        End Function
+        Public Function SetTax_GLAccountID_GLLocationID(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTax_GLAccountID_GLLocationID
+            Return False
+        End Function
+        Public Function GetWarehouseLocationID(lWarehouseID As Long) As Long Implements ClientSpecificInterface.iGeneralLedger.GetWarehouseLocationID
+            Return 0
+        End Function
+        Public Function GetSalesLocationID(lOperatingDepotID As Long) As Long Implements ClientSpecificInterface.iGeneralLedger.GetSalesLocationID
+            Return 0
+        End Function
+        Public Function GetGLMatrixAccount(lGLMatrixAccountID As Long) As Long Implements ClientSpecificInterface.iGeneralLedger.GetGLMatrixAccount
+            Return 0
+        End Function
+        Public Function GetDistributionDetail_CashReceipt(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typCashReceipt As cls_FMS_CashReceiptsHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_CashReceipt
+            Return Nothing
+        End Function
+        Public Function GetDistributionDetail_CreditorPayments(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typPayment As cls_FMS_CreditorPaymentsHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_CreditorPayments
+            Return Nothing
+        End Function
+        Public Function GetDistributionDetail_ConsInvoice(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typInvoice As cls_FMS_InvoiceHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_ConsInvoice
+            Return Nothing
+        End Function
+        Public Function GetDistributionDetail_WMSInvoice(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typInvoice As cls_FMS_InvoiceHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_WMSInvoice
+            Return Nothing
+        End Function
+        Public Function GetDistributionDetail_SalesOrderInvoice(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typInvoice As cls_FMS_InvoiceHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_SalesOrderInvoice
+            Return Nothing
+        End Function
+        Public Function GetDistributionDetail_Depreciation(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, dtMaxDate As Date, typAMSDistribution As cls_AMSDistribution) As List(Of cls_FMS_DistributionDetail) Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_Depreciation
+            Return Nothing
+        End Function
+    End Class
+
+    ''' <summary>Hands DBStructure the client object a calling program passes to Mod_GlobalVariables.Initialise; Initialise itself is not called: it also
+    ''' reloads process-wide settings (SetTestingModeInfo, SetPrintingMargin) from this test's database, which changed a later test's result in the same run.</summary>
+    Private Shared Sub UseClient(ByVal csiClient As ClientSpecificInterface.Library)
+        GetType(Mod_GlobalVariables).GetField("gcsiClient", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, csiClient)
+    End Sub
+
+    <Fact>
+    Public Sub UpdatingAnInvoiceOpensItInTheCreditorsLedgerAndRaisesTheBalanceOwed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        UseClient(New ClientSpecificInterface.Library With {.GeneralLedger = New TradeCreditorsLedger})
+        Try
+            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+            Dim lYearID As Long
+            Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
+            Dim lInvoiceTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
+            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            Dim lCreditorID As Long
+            Dim typInvoice As cls_FMS_CreditorInvoice = MerchantInvoice(typConnection, -110, lCreditorID)
+
+            Dim typVariables As clsCreditorInvoiceUpdate_Variables = Nothing
+            Assert.True(New clsCreditorInvoiceUpdate(typConnection).UpdateInvoice(typVariables, typInvoice.ID, False, typConnection))
+
+            Dim typRead As cls_FMS_CreditorInvoice = clsCreditorInvoice.GetFMS_CreditorInvoice(typInvoice.ID, typConnection, False)
+            Assert.Equal(DBConnector.YesNoType.Yes, typRead.InvoiceUpdated)
+            Assert.Equal(clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Updated, typConnection), typRead.StatusID)
+            Assert.Equal(lPeriodID, typRead.GLPeriodID)
+            Dim rowLedger As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID], [TransactionTypeID], [TransactionAmount], [ClosingBalanceAmount], [DueDate] FROM [FMS_CreditorTransaction] WHERE [DocumentReferenceID] = " & typInvoice.ID).Rows)
+            Assert.Equal(lInvoiceDocTypeID, CLng(rowLedger("DocumentTypeID")))
+            Assert.Equal(lInvoiceTxnTypeID, CLng(rowLedger("TransactionTypeID")))
+            Assert.Equal(110D, CDec(rowLedger("ClosingBalanceAmount")))
+            Assert.Equal(#4/4/2026#, CDate(rowLedger("DueDate")))
+            Assert.Equal(110D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [MTDInvoices] FROM [FMS_CreditorMonthlyMovement] WHERE [CreditorID] = " & lCreditorID).Rows(0)(0)))
+            Assert.Equal(110D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [YTDInvoices] FROM [FMS_CreditorYearlyMovement] WHERE [GLYearID] = " & lYearID).Rows(0)(0)))
+            Assert.Equal(110.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            UseClient(Nothing)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceWhoseTradeCreditorsLineDiffersFromItsTotalIsNotUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        UseClient(New ClientSpecificInterface.Library With {.GeneralLedger = New TradeCreditorsLedger})
+        Try
+            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+            OpenMarch2026(typConnection, 0)
+            Dim lCreditorID As Long
+            Dim typInvoice As cls_FMS_CreditorInvoice = MerchantInvoice(typConnection, -100, lCreditorID)
+
+            Dim typVariables As clsCreditorInvoiceUpdate_Variables = Nothing
+            Assert.False(New clsCreditorInvoiceUpdate(typConnection).UpdateInvoice(typVariables, typInvoice.ID, False, typConnection))
+
+            Assert.Equal(DBConnector.YesNoType.No, clsCreditorInvoice.GetFMS_CreditorInvoice(typInvoice.ID, typConnection, False).InvoiceUpdated)
+            Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorTransaction]").Rows.Count)
+            Assert.Equal(0.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
+            Assert.Contains("clsCreditorInvoiceUpdate_9", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            UseClient(Nothing)
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,139 @@
+Imports DBConnector
+
+''' <summary>Planning batch cards onto a work centre's shifts (clsBatchPlanning), on the stand-in database.</summary>
+Public Class PlanningTests
+
+    ''' <summary>Adds a Param row of the given group with NumField1 holding iValue; returns its ID.</summary>
+    Private Shared Function SeedParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iValue As Integer) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES (@Param, @Code, @Code, @Value, 1)",
+                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Value", iValue}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>
+    ''' A weekday day shift of 8 working hours (8:00 to 16:30 less 30 minutes) on work centre MIX1,
+    ''' formula 1's only work centre, and a batch card of decQuantity PAINT made at 100 an hour.
+    ''' Returns the card's ID and sets the work centre's and shift's IDs.
+    ''' </summary>
+    Private Shared Function SeedCardOnWorkCentre(typConnection As clsConnectionVars, decQuantity As Decimal, ByRef lWorkCentreID As Long, ByRef lShiftID As Long) As Long
+        ' clsBatchCardStatusVar keeps the statuses it first reads for the whole run: the first three
+        ' are seeded in the order ProductionTests seeds them, so their IDs agree.
+        Dim lEnteredID As Long = SeedParam(typConnection, "BATCH_CARD_STATUS", "ENTERED", eBatchCardStatus.Entered)
+        SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECAST", eBatchCardStatus.Forecast)
+        SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECASTPROP", eBatchCardStatus.ForecastProposed)
+        SeedParam(typConnection, "BATCH_CARD_STATUS", "INPROGRESS", eBatchCardStatus.InProgress)
+        SeedParam(typConnection, "BATCH_CARD_STATUS", "COMPLETED", eBatchCardStatus.Completed)
+        SeedParam(typConnection, "BATCH_CARD_STATUS", "CANCELLED", eBatchCardStatus.Cancelled)
+        SeedParam(typConnection, "BATCH_CARD_STATUS", "UPDATED", eBatchCardStatus.Updated)
+
+        Dim typShift As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 8:00:00 AM#, .EndTime = #1/1/1900 4:30:00 PM#, .BreakMinutes = 30, .Active = YesNoType.Yes,
+            .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typShift, typConnection))
+        lShiftID = typConnection.dbcConnector.Identity
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        typCentre.PreferredShifts.Add(New cls_MFG_WorkCentreShift With {.ShiftID = lShiftID, .Preference = 1})
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        lWorkCentreID = typCentre.ID
+
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('PAINT', 'Paint')"))
+        Dim lProductID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_FMWorkCentre] ([FormulaID], [WorkCentreID], [MinQuantity], [MaxQuantity], [DefaultQuantity], [Active], [Lastupdated], [LastUserID], [IsDefault], [CapacityUOMID]) VALUES (1, @WorkCentreID, 0, 0, 0, 1, '2027-01-01T00:00:00', 0, 1, 0)",
+                                                       New Hashtable From {{"@WorkCentreID", lWorkCentreID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_ProcedureFinProduct] ([ProcedureID], [ProductID], [LabourHours], [OverheadHours], [NumberOfPersons], [UnitsPerHour], [UnitsPerShift]) VALUES (1, @ProductID, 0, 0, 1, 100, 800)",
+                                                       New Hashtable From {{"@ProductID", lProductID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'BATCH_CARD', 'Batch card', 'FML_BatchCard', 'BatchNumber', 'B', '', 4, 1)"))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lProductID, .FormulaID = 1, .ProcedureID = 1, .Quantity = decQuantity, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/4/2027#, .EnteredDate = #1/1/2027#}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('RESIN', 'Resin')"))
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = typConnection.dbcConnector.Identity, .StdQuantity = 100, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        Return typCard.ID
+    End Function
+
+    ''' <summary>The plans the master batch planner hands in: the work centre's FML_BatchCardPlan rows.</summary>
+    Private Shared Function LoadSchedules(typConnection As clsConnectionVars, lWorkCentreID As Long) As DataView
+        Return typConnection.dbcConnector.GetDataView("SELECT * FROM [FML_BatchCardPlan] WHERE [WorkCentreID] = " & lWorkCentreID)
+    End Function
+
+    ''' <summary>A planner set up the way clsMasterBatchPlanning sets one up for each card.</summary>
+    Private Shared Function NewMasterBatchPlanner(typConnection As clsConnectionVars, lBatchCardID As Long, dtvSchedules As DataView) As clsBatchPlanning
+        Dim typPlanner As New clsBatchPlanning(eBatchSchedulingContents.MasterBatchLevel, eBatchSchedulingType.PlanOverManyDaysLeaveCurrent, typConnection)
+        typPlanner.CurrentSchedules = dtvSchedules
+        typPlanner._UseWriteFileBuffer = True
+        typPlanner.BatchCardID = lBatchCardID
+        typPlanner.DatePossibleStart = #1/4/2027#
+        Return typPlanner
+    End Function
+
+    <Fact>
+    Public Sub BatchCardIsPlannedAfterTheShiftsLoadAndSplitOverDays()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lCardID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
+        ' Monday's shift already holds 2 hours of another card.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCardPlan] ([BatchCardID], [WorkCentreID], [ShiftID], [BatchDateTime], [ShiftStartDate], [DurationHours], [Quantity]) VALUES (99, @WorkCentreID, @ShiftID, '2027-01-04T08:00:00', '2027-01-04T08:00:00', 2, 200)",
+                                                       New Hashtable From {{"@WorkCentreID", lWorkCentreID}, {"@ShiftID", lShiftID}}))
+        Dim dtvSchedules As DataView = LoadSchedules(typConnection, lWorkCentreID)
+        Dim typPlanner As clsBatchPlanning = NewMasterBatchPlanner(typConnection, lCardID, dtvSchedules)
+
+        Dim decBalance As Decimal = 0
+        Assert.True(typPlanner.FindBatchSchedule(typConnection, decBalance))
+
+        ' 10 hours: the 6 left on Monday after the plan there, the other 4 on Tuesday morning.
+        Assert.Equal(0D, decBalance)
+        Assert.Equal({#1/4/2027 10:00:00 AM#, #1/5/2027 8:00:00 AM#}, typPlanner.PlannedStartDates.ToArray())
+        Assert.Equal({6D, 4D}, typPlanner.PlannedDuration.ToArray())
+        Dim drwNew() As DataRow = dtvSchedules.Table.Select("BatchCardID = " & lCardID, "BatchDateTime")
+        Assert.Equal(2, drwNew.Length)
+        Assert.Equal(600.0, CDbl(drwNew(0)("Quantity")), 3)
+        Assert.Equal(400.0, CDbl(drwNew(1)("Quantity")), 3)
+        Assert.Equal(0L, CLng(drwNew(0)("ID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub UnavailableDayIsSkippedWithAWarning()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lCardID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
+        ' Tuesday is closed for the whole warehouse.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [UnavailableDates] ([WarehouseID], [DateDayUnavail], [WorkCentreID], [ShiftID], [UnavailReasonID], [PercentDayUnavail], [EnteredByID], [LastUserID], [Active], [TypeID], [SenderDepotID], [ReceiverDepotID], [DebtorID], [SenderReceiverID]) VALUES (0, '2027-01-05T00:00:00', 0, 0, 0, 100, 0, 0, 1, 1, 0, 0, 0, 0)"))
+        Dim typPlanner As clsBatchPlanning = NewMasterBatchPlanner(typConnection, lCardID, LoadSchedules(typConnection, lWorkCentreID))
+
+        Assert.True(typPlanner.FindBatchSchedule(typConnection, 0D))
+
+        Assert.Equal({#1/4/2027 8:00:00 AM#, #1/6/2027 8:00:00 AM#}, typPlanner.PlannedStartDates.ToArray())
+        Assert.Equal({8D, 2D}, typPlanner.PlannedDuration.ToArray())
+        Assert.Contains(typPlanner.ErrorsEncountered.Cast(Of String), Function(s) s.StartsWith("WARN: Work Centre MIX1 shift DAY is unavailable"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CardThatCannotBeReadyInTimeIsNotPlanned()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lCardID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
+        Dim dtvSchedules As DataView = LoadSchedules(typConnection, lWorkCentreID)
+        Dim typPlanner As clsBatchPlanning = NewMasterBatchPlanner(typConnection, lCardID, dtvSchedules)
+        typPlanner.DateMustBeReady = #1/4/2027 6:00:00 PM#
+
+        Dim decBalance As Decimal = 0
+        Assert.False(typPlanner.FindBatchSchedule(typConnection, decBalance))
+
+        ' Monday's 8 hours make 800; the 200 left would end Tuesday, too late. Nothing stays in the buffer.
+        Assert.Equal(-200D, Math.Round(decBalance, 3))
+        Assert.Equal(0, dtvSchedules.Table.Select("BatchCardID = " & lCardID).Length)
+        Assert.Contains(typPlanner.ErrorsEncountered.Cast(Of String), Function(s) s.StartsWith("ERROR: Batch Card B0001 not scheduled"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DifferenceFromAMultipleIsToTheNearestWholeMultiple()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.Equal(50D, clsBatchPlanning.GetMultipleOfDifference(1050, 500, typConnection))
+        Assert.Equal(20D, clsBatchPlanning.GetMultipleOfDifference(980, 500, typConnection))
+        Assert.Equal(0D, clsBatchPlanning.GetMultipleOfDifference(1500, 500, typConnection))
+        Assert.Equal(0D, clsBatchPlanning.GetMultipleOfDifference(1234, 0, typConnection))
+    End Sub
+
+End Class
