@@ -271,16 +271,10 @@ Public Class PayablesTests
         End Function
     End Class
 
-    ''' <summary>Hands DBStructure the client object a calling program passes to Mod_GlobalVariables.Initialise; Initialise itself is not called: it also
-    ''' reloads process-wide settings (SetTestingModeInfo, SetPrintingMargin) from this test's database, which changed a later test's result in the same run.</summary>
-    Private Shared Sub UseClient(ByVal csiClient As ClientSpecificInterface.Library)
-        GetType(Mod_GlobalVariables).GetField("gcsiClient", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, csiClient)
-    End Sub
-
     <Fact>
     Public Sub UpdatingAnInvoiceOpensItInTheCreditorsLedgerAndRaisesTheBalanceOwed()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        UseClient(New ClientSpecificInterface.Library With {.GeneralLedger = New TradeCreditorsLedger})
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New TradeCreditorsLedger}, typConnection)
         Try
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim lYearID As Long
@@ -307,14 +301,14 @@ Public Class PayablesTests
             Assert.Equal(110.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
-            UseClient(Nothing)
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
         End Try
     End Sub
 
     <Fact>
     Public Sub InvoiceWhoseTradeCreditorsLineDiffersFromItsTotalIsNotUpdated()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        UseClient(New ClientSpecificInterface.Library With {.GeneralLedger = New TradeCreditorsLedger})
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New TradeCreditorsLedger}, typConnection)
         Try
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             OpenMarch2026(typConnection, 0)
@@ -329,7 +323,7 @@ Public Class PayablesTests
             Assert.Equal(0.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
             Assert.Contains("clsCreditorInvoiceUpdate_9", typConnection.chlHandler.GetMessageHistory())
         Finally
-            UseClient(Nothing)
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
         End Try
     End Sub
 
