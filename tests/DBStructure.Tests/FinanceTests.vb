@@ -1,13 +1,6 @@
 ''' <summary>Finance: the GL calendar, debtors, creditors, tax and GL journals, on the stand-in database.</summary>
 Public Class FinanceTests
 
-    ''' <summary>Adds a Param row and returns its ID.</summary>
-    Private Shared Function AddParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal dNumField1 As Decimal, Optional ByVal iFlagField1 As Integer = 0) As Long
-        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num", dNumField1}, {"@Flag", iFlagField1}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [FlagField1]) VALUES (@Param, @Code, @Code, @Num, @Flag)", colParameters))
-        Return typConnection.dbcConnector.Identity()
-    End Function
-
     ''' <summary>Saves one period of the GL calendar with every status set to lStatusID.</summary>
     Private Shared Sub AddPeriod(ByVal typConnection As clsConnectionVars, ByVal sGLPeriod As String, ByVal dteStart As Date, ByVal dteEnd As Date, ByVal lStatusID As Long)
         Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = 1, .GLPeriod = sGLPeriod, .PeriodStartDate = dteStart, .PeriodEndDate = dteEnd,
@@ -15,12 +8,6 @@ Public Class FinanceTests
             .DebtorsInvoicingStatusID = lStatusID, .CreditorsInvoicesStatusID = lStatusID, .CreditorsPaymentsStatusID = lStatusID,
             .CreditorStatusID = lStatusID, .DebtorStatusID = lStatusID}
         Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(typPeriod, typConnection))
-    End Sub
-
-    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, digits and starting number.</summary>
-    Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String)
-        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', 4, 1)", colParameters))
     End Sub
 
     <Fact>

@@ -1,19 +1,6 @@
 ''' <summary>Payables: saving a creditor (supplier) invoice, updating it into the creditors' ledger and paying it; and posting a debtor journal; on the stand-in database.</summary>
 Public Class PayablesTests
 
-    ''' <summary>Adds a Param row and returns its ID.</summary>
-    Private Shared Function AddParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal dNumField1 As Decimal) As Long
-        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num", dNumField1}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Num)", colParameters))
-        Return typConnection.dbcConnector.Identity()
-    End Function
-
-    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, 4 digits, starting at 1.</summary>
-    Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String)
-        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', 4, 1)", colParameters))
-    End Sub
-
     ''' <summary>Adds a creditor and returns its ID.</summary>
     Private Shared Function AddCreditor(ByVal typConnection As clsConnectionVars) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))

@@ -1,12 +1,6 @@
 ''' <summary>Receivables: saving a debtor invoice and receipting cash against it, on the stand-in database.</summary>
 Public Class ReceivablesTests
 
-    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, 4 digits, starting at 1.</summary>
-    Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String)
-        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', 4, 1)", colParameters))
-    End Sub
-
     ''' <summary>A debtor invoice of one line of 100.00 plus 10.00 tax, distributed to two GL accounts.</summary>
     Private Shared Function NewInvoice() As cls_FMS_InvoiceHeader
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/10/2026#,
@@ -66,13 +60,6 @@ Public Class ReceivablesTests
         Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_InvoiceDistribution] WHERE [InvoiceHeaderID] = " & typInvoice.ID).Rows.Count)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
-
-    ''' <summary>Adds a Param row and returns its ID.</summary>
-    Private Shared Function AddParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal dNumField1 As Decimal) As Long
-        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num", dNumField1}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Num)", colParameters))
-        Return typConnection.dbcConnector.Identity()
-    End Function
 
     ''' <summary>Saves an invoice of 110.00 to a new debtor owing 110.00 and posts it to the debtor's ledger; returns the invoice.</summary>
     Private Shared Function PostedInvoice(ByVal typConnection As clsConnectionVars, ByVal lInvoiceDocTypeID As Long, ByVal lPeriodID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader

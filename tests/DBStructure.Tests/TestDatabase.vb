@@ -56,4 +56,17 @@ Public Module TestDatabase
         Return clsCommonFunctions.InitialiseConnectionVar(chlHandler, dbcConnector, New Multilingual.Processor, prmParameters)
     End Function
 
+    ''' <summary>Adds a Param row and returns its ID.</summary>
+    Public Function AddParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal dNumField1 As Decimal, Optional ByVal iFlagField1 As Integer = 0) As Long
+        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num", dNumField1}, {"@Flag", iFlagField1}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [FlagField1]) VALUES (@Param, @Code, @Code, @Num, @Flag)", colParameters))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, 4 digits, starting at 1.</summary>
+    Public Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String)
+        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', 4, 1)", colParameters))
+    End Sub
+
 End Module
