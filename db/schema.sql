@@ -4853,3 +4853,18 @@ CREATE TABLE [FMS_CreditorYearlyMovement] (
     [CurrentBalance] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
+-- ==== The stand-in's part: procedures the whole product shares (LogCriticalError, ...) ====
+-- (issue 12 writes here)
+-- ==== Transport (TMS): tables, functions, procedures and stored statements ====
+-- (issue 13 writes here)
+-- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====
+-- (issue 14 writes here)
+-- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
+-- (issue 15 writes here)
+-- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
+-- (issue 16 writes here)
+-- ==== Orders and POS: tables, functions, procedures and stored statements ====
+-- (issue 17 writes here)
+-- ==== Services and the rest: tables, functions, procedures and stored statements ====
+-- (issue 18 writes here)
+-- ==== End of the schema ====

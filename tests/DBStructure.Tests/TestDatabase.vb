@@ -24,8 +24,18 @@ Public Module TestDatabase
         Return DbProviderFactories.GetFactory(ConfigurationManager.AppSettings("SqlServerProvider"))
     End Function
 
-    ''' <summary>Makes a new database file from db/schema.sql, one GO-separated batch at a time, and returns its path.</summary>
+    Private _sTemplateFile As String
+
+    ''' <summary>A new database file made from db/schema.sql: a copy of the one built for the first test of the run.</summary>
     Public Function CreateDatabase() As String
+        If _sTemplateFile Is Nothing Then _sTemplateFile = BuildDatabase()
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".db")
+        File.Copy(_sTemplateFile, sFile)
+        Return sFile
+    End Function
+
+    ''' <summary>Makes a new database file from db/schema.sql, one GO-separated batch at a time, and returns its path.</summary>
+    Private Function BuildDatabase() As String
         Dim sSchema As String = File.ReadAllText(SchemaFile())
         Dim sFile As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".db")
         Using cnn As DbConnection = Factory().CreateConnection()
