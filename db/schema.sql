@@ -373,7 +373,15 @@ CREATE TABLE [SQL_Statements] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Name] NVARCHAR(100) NOT NULL,
     [SQL_Statement] NVARCHAR(MAX) NULL,
-    [Order_By] NVARCHAR(255) NULL
+    [Order_By] NVARCHAR(255) NULL,
+    [ManualList] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [IncludeSummary] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [PreventInstantSearch] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [Title] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [GridInfo] (
@@ -387,7 +395,33 @@ CREATE TABLE [GridInfo] (
     [Alignment] INT NOT NULL DEFAULT 0,
     [IsWideColumn] INT NOT NULL DEFAULT 0,
     [ReadonlyFlag] INT NOT NULL DEFAULT 0,
-    [Search_IsDefault] INT NOT NULL DEFAULT 0
+    [Search_IsDefault] INT NOT NULL DEFAULT 0,
+    [FieldType] INT NOT NULL DEFAULT 0,
+    [WebColWidth] INT NOT NULL DEFAULT 0,
+    [FixedWidth] INT NOT NULL DEFAULT 0,
+    [Search_Type] INT NOT NULL DEFAULT 0,
+    [Search_Category] INT NOT NULL DEFAULT 0,
+    [IsReferenceField] INT NOT NULL DEFAULT 0,
+    [ParameterName] NVARCHAR(100) NULL,
+    [MenuName] NVARCHAR(100) NULL,
+    [IsDisplayingCode] INT NOT NULL DEFAULT 0,
+    [SummaryType] INT NOT NULL DEFAULT 0,
+    [URLFormat] NVARCHAR(255) NULL,
+    [URLDataField] NVARCHAR(100) NULL,
+    [Target] NVARCHAR(50) NULL,
+    [WebImageHeight] INT NOT NULL DEFAULT 0,
+    [EditorType] INT NOT NULL DEFAULT 0,
+    [ColumnHeaderImageID] INT NOT NULL DEFAULT 0,
+    [IsAlwaysExport] INT NOT NULL DEFAULT 0,
+    [WebTooltip] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [GridInfo_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GridInfoID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [HeaderText] NVARCHAR(255) NULL,
+    [ColWidth] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [PurchaseCredit] (
