@@ -156,7 +156,7 @@ Public Class clsCustOrderBulkPickSlip
             'Get the Customer Order ID to be printed.
             sSQL = "SELECT ID FROM CustomerOrder WHERE BulkPickSlipID = " & lBulkPickSlipID
             ' Deleted orders are left off the slip.
-            sSQL &= " AND OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", ICS_Enums.enumCustomerOrderPhysicalStatus.Deleted, CType(4, ManageParameters.ReturnTypes), False)
+            sSQL &= " AND OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Deleted, CType(4, ManageParameters.ReturnTypes), False)
             dsPickSlip = typConnection.dbcConnector.GetDataSet(sSQL)
 
             'Check to ensure we got data...

@@ -258,7 +258,7 @@ Partial Public Class clsCustomerOrder
             sSQL = clsCustomerOrderLine.GetSQL_RollbackCommitments(typCustomerOrder.ID, False, 0, typConnection, True, False, False)
             blnCommitResult = typConnection.dbcConnector.ExecTransaction(sSQL)
 
-            sSQL = "UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", ICS_Enums.enumCustomerOrderPhysicalStatus.Merged)
+            sSQL = "UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Merged)
             ' Uses the database server's clock, not the client's.
             sSQL &= ", LastUpdated = Getdate() "
             sSQL &= " WHERE ID = " & typCustomerOrder.ID

@@ -115,9 +115,9 @@ Partial Public Class clsCustomerOrder
                         ' outstanding, for example 10 ordered minus 4 shipped gives 6. When
                         ' nothing is outstanding, QtyOrdered is used without rounding down.
                         Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", typCustomerOrder.OperationalStatusID, ManageParameters.ParamSearchReturnTypes.ID, False)
-                            Case clsParamVar.CustomerOrderPhysicalStatuses.INTRANSIT, clsParamVar.CustomerOrderPhysicalStatuses.COMPOSING, clsParamVar.CustomerOrderPhysicalStatuses.CHECKING
+                            Case eCustOrdPhysicalStatus.InTransit, eCustOrdPhysicalStatus.Composing, eCustOrdPhysicalStatus.Checking
                                 decItemQty = Math.Floor(.QtyOrdered)
-                            Case clsParamVar.CustomerOrderPhysicalStatuses.READYFORDESPATCH
+                            Case eCustOrdPhysicalStatus.ReadyForDespatch
                                 decItemQty = Math.Floor(.QtyShipped + .BackOrderQty)
                             Case Else
                                 If .QtyOrdered - .QtyShipped > 0 Then
@@ -557,8 +557,8 @@ Partial Public Class clsCustomerOrder
             Dim intBackOrderStatusID As Long
             Dim intBackOrderFinStatusID As Long
 
-            intBackOrderStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.Description, clsParamVar.CustomerOrderPhysicalStatuses.INTRANSIT, ManageParameters.SearchParam_SortByTypes.ID)
-            intBackOrderFinStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.Description, clsParamVar.CustomerOrderFinancialStatuses.INTRANSIT, ManageParameters.SearchParam_SortByTypes.ID)
+            intBackOrderStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.Description, eCustOrdPhysicalStatus.InTransit, ManageParameters.SearchParam_SortByTypes.ID)
+            intBackOrderFinStatusID = typConnection.prmParameters.GetParamID("CUSTOMER_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.Description, eCustOrdFinancialStatus.InTransit, ManageParameters.SearchParam_SortByTypes.ID)
 
             objCustOrder = typCustomerOrder.Clone(typConnection)
 

@@ -160,7 +160,7 @@ Partial Public Class clsCustomerOrder
             typSlip = clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(typOrder.BulkPickSlipID, typConnection)
             ' An assigned slip blocks removal unless it is closed. Closed slips can lose orders
             ' even while still assigned.
-            If typSlip.AssignedToID > 0 And Not typSlip.StatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CustomerOrderPhysicalStatusTypes.CustomerOrderClosed, ReturnTypes.NumField1, False) Then
+            If typSlip.AssignedToID > 0 And Not typSlip.StatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Delivered, ReturnTypes.NumField1, False) Then
                 Dim typUser As ICS_Security.cls_User = ICS_Security.clsUser.GetUser(typSlip.AssignedToID)
                 typConnection.chlHandler.MLMsg_Handler("CancelCustomerOrder_5", MsgBoxStyle.Exclamation, {typSlip.SlipNumber, typUser.Username})
                 Return False
@@ -227,10 +227,10 @@ Partial Public Class clsCustomerOrder
                 typSlip = clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(lBulkPickSlipID, typConnection)
                 'ensure the slip is not despatched or assigned
                 Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", typSlip.StatusID, ReturnTypes.NumField1, False)
-                    Case CustomerOrderPhysicalStatusTypes.DespatchConfirmed
+                    Case eCustOrdPhysicalStatus.Despatched
                         typConnection.chlHandler.MLMsg_Handler("clsCustomerOrder_7", MsgBoxStyle.Exclamation, {typSlip.SlipNumber})
                         Return False
-                    Case CustomerOrderPhysicalStatusTypes.CustomerOrderClosed
+                    Case eCustOrdPhysicalStatus.Delivered
                         typConnection.chlHandler.MLMsg_Handler("clsCustomerOrder_8", MsgBoxStyle.Exclamation, {typSlip.SlipNumber})
                         Return False
                 End Select
@@ -498,13 +498,13 @@ Partial Public Class clsCustomerOrder
             For Each lngCustomerOrderID As Long In lstCustomerOrderIDs
                 lngCurrentStatus = GetCustomerOrderStatus(lngCustomerOrderID, typConnection2)
                 Select Case clsParamVar.GetEnum(typConnection2, "CUSTOMER_ORDER_PHYSICAL_STATUS", lngCurrentStatus, ReturnTypes.NumField1, False)
-                    Case CustomerOrderPhysicalStatusTypes.DespatchConfirmed,
-                            CustomerOrderPhysicalStatusTypes.BulkPickAssignedComplete,
-                            CustomerOrderPhysicalStatusTypes.PickComplete,
-                            CustomerOrderPhysicalStatusTypes.CustomerOrderClosed
+                    Case eCustOrdPhysicalStatus.Despatched,
+                            eCustOrdPhysicalStatus.BulkPickAssignedComplete,
+                            eCustOrdPhysicalStatus.BulkPickComplete,
+                            eCustOrdPhysicalStatus.Delivered
                         ' Already in a State where we don't have to process it
-                    Case CustomerOrderPhysicalStatusTypes.OrderReceived,
-                            CustomerOrderPhysicalStatusTypes.CarrierConfirmed
+                    Case eCustOrdPhysicalStatus.Entered,
+                            eCustOrdPhysicalStatus.Confirmed
 
                         ' Orders whose AutoDespatch returns False, and orders already at
                         ' PickConfirmed, are collected in lstProcessingSucess.
@@ -512,7 +512,7 @@ Partial Public Class clsCustomerOrder
                             ' some error occured
                             lstProcessingSucess.Add(lngCustomerOrderID)
                         End If
-                    Case CustomerOrderPhysicalStatusTypes.PickConfirmed
+                    Case eCustOrdPhysicalStatus.Picked
 
                         lstProcessingSucess.Add(lngCustomerOrderID)
                 End Select

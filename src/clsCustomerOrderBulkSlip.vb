@@ -209,13 +209,13 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
                 typConnection.chlHandler.MLMsg_Handler("clsCustomerOrderBulkSlip_1", vbExclamation + vbOKOnly, {typBulkSlip.SlipNumber, typUser.Username})
                 Return False
             End If
-            If typBulkSlip.StatusID <> clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Created) Then
+            If typBulkSlip.StatusID <> clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Entered) Then
                 typConnection.chlHandler.MLMsg_Handler("clsCustomerOrderBulkSlip_2", vbExclamation + vbOKOnly, {typBulkSlip.SlipNumber})
                 Return False
             End If
             ' The slip's status change and the release of its orders (BulkPickSlipID = 0) go in
             ' one batch through CompleteTransaction, so both are meant to be applied together.
-            sSQL = "UPDATE CustomerOrderBulkSlip SET StatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled)
+            sSQL = "UPDATE CustomerOrderBulkSlip SET StatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled)
             sSQL &= ", LastUpdated = GetDate() "
             sSQL &= " WHERE ID = " & lBulkPickSlipID & vbNewLine
             sSQL &= " UPDATE CustomerOrder SET BulkPickSlipID = 0, LastUpdated = GetDate() "
@@ -654,7 +654,7 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
             sSQL &= " FROM CustomerOrder "
             sSQL &= " LEFT JOIN TMS_Consignment ON TMS_Consignment.ID = CustomerOrder.ConsignmentID "
             sSQL &= " WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickingSlipID
-            sSQL &= " AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled)
+            sSQL &= " AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled)
             ' Orders that end up with no consignment (0) are dropped, and cancelled orders are
             ' excluded above. If no rows remain, nothing is printed.
             sSQL &= " ) AS Lines where ConsignmentID <> 0 "

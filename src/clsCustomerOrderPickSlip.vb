@@ -308,12 +308,12 @@ Public Class clsCustomerOrderPickSlip
                 lStatusID = clsCustomerOrder.GetCustomerOrderStatus(lCustomerOrderID, typConnection)
                 Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", lStatusID, ManageParameters.ReturnTypes.NumField1, False)
 
-                    Case clsParamVar.CustomerOrderPhysicalStatuses.Created, clsParamVar.CustomerOrderPhysicalStatuses.PartiallyPicked
+                    Case eCustOrdPhysicalStatus.Entered, eCustOrdPhysicalStatus.PartPicked
                         If Not AutoDespatch(lCustomerOrderID, typConnection) Then
                             lstPrintPickingSlip.Add(lCustomerOrderID)
                         End If
 
-                    Case clsParamVar.CustomerOrderPhysicalStatuses.Picked
+                    Case eCustOrdPhysicalStatus.Picked
                         lstPrintPickingSlip.Add(lCustomerOrderID)
                 End Select
 

@@ -28,27 +28,6 @@ Public Class clsParamVar
     End Enum
 
     ''' <summary>
-    ''' The NumField1 of a CUSTOMER_ORDER_PHYSICAL_STATUS row, numbered as eCustOrdPhysicalStatus
-    ''' where the stage is the same (Created 1, PartiallyPicked 4, Picked 5, INTRANSIT 9).
-    ''' </summary>
-    Public Enum CustomerOrderPhysicalStatuses
-        Created = 1
-        PartiallyPicked = 4
-        Picked = 5
-        INTRANSIT = 9
-        COMPOSING = 20
-        CHECKING = 21
-        READYFORDESPATCH = 22
-    End Enum
-
-    ''' <summary>
-    ''' The NumField1 of a CUSTOMER_ORDER_FINANCIAL_STATUS row for an order in transit.
-    ''' </summary>
-    Public Enum CustomerOrderFinancialStatuses
-        INTRANSIT = 10
-    End Enum
-
-    ''' <summary>
     ''' The NumField1 of a DEF_DISPLAY_IN_TREE row: how a product shows in a tree (as clsFormula
     ''' reads it, 0 code, 1 description, 2 both).
     ''' </summary>

@@ -773,14 +773,14 @@ Optional ByVal sCondition As String = "") As String
             ' This WHERE tests columns of the left-joined CO and Stat tables. Order lines with no
             ' matching order or status row are therefore dropped, just as with an inner join.
             sSql &= " WHERE CO.PrincipalID = " & lPrincipalID & vbCrLf
-            ' Stat.Numfield1 is compared with eOrderStatus values. Only customer orders in these
+            ' Stat.Numfield1 is compared with eCustOrdPhysicalStatus values. Only customer orders in these
             ' five states keep a product counted as active.
             sSql &= " AND   Stat.Numfield1 IN ( "
-            sSql &= eOrderStatus.New_Order & ", "
-            sSql &= eOrderStatus.ReadyToProcess & ", "
-            sSql &= eOrderStatus.Processing & ", "
-            sSql &= eOrderStatus.ReadyToDespatch & ", "
-            sSql &= eOrderStatus.UnderReview & ") "
+            sSql &= eCustOrdPhysicalStatus.Entered & ", "
+            sSql &= eCustOrdPhysicalStatus.Confirmed & ", "
+            sSql &= eCustOrdPhysicalStatus.PickJobGenerated & ", "
+            sSql &= eCustOrdPhysicalStatus.Picked & ", "
+            sSql &= eCustOrdPhysicalStatus.Exception & ") "
 
             sSql &= "   UNION " & vbCrLf
 

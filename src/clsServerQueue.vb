@@ -403,12 +403,12 @@ Public Class clsServerQueue
                     ' that is already part-picked. OperationalStatusID is mapped to the enum
                     ' through parameters before comparing.
                     Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CLng(rowOrder.Item("OperationalStatusID")), ReturnTypes.NumField1, False)
-                        Case eCustomerOrderPhysicalStatus.Despatched, eCustomerOrderPhysicalStatus.Dispatched, eCustomerOrderPhysicalStatus.Delivered, eCustomerOrderPhysicalStatus.PickComplete
+                        Case eCustOrdPhysicalStatus.Despatched, eCustOrdPhysicalStatus.Delivered, eCustOrdPhysicalStatus.Picked
                             'throw error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception("Unable pick Customer Order ID " & lOrderID & " as it has already been picked"), MsgBoxStyle.Critical)
 
                             Return False
-                        Case eCustomerOrderPhysicalStatus.Cancelled
+                        Case eCustOrdPhysicalStatus.Cancelled
 
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception("Unable pick Customer Order ID " & lOrderID & " as it has been cancelled"), MsgBoxStyle.Critical)
                             Return False
@@ -625,7 +625,7 @@ Public Class clsServerQueue
             ' leaving out bin -99. Example: two detail rows on the same batch bin shipping 3 and 2
             ' add 5 to its ReservedQty.
             If typServerQueue.ActionEnum = eCustomerOrderStockAction.PartPickCustOrder Then
-                sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.NumField1, False))
+                sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.PartPicked, ReturnTypes.NumField1, False))
                 sSQL.AppendLine(", AssignedToID = 0 ")
                 sSQL.AppendLine(", LastUpdated = getdate() ")
                 sSQL.AppendLine(" WHERE ID = " & lOrderID)
@@ -678,7 +678,7 @@ Public Class clsServerQueue
                 'update commitments 
                 sSQL.AppendLine(" EXEC dbo.UpdateCustOrdCommitments " & lOrderID)
                 If typServerQueue.ActionEnum = eCustomerOrderStockAction.PickCustOrder Then
-                    sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.NumField1, False))
+                    sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Picked, ReturnTypes.NumField1, False))
                     sSQL.AppendLine(", LastUpdated = GETDATE() ")
                     sSQL.AppendLine(" WHERE ID = " & lOrderID)
                 End If
@@ -1119,8 +1119,8 @@ Public Class clsServerQueue
     Private Shared Function GetSQL_FindStockForSwap(rowBatchDetail As DataRow, rowOrder As DataRow, lUserID As Long, typConnection As clsConnectionVars, dtvOrderLines As DataView, Optional lBinLocationID As Long = 0, Optional lExceptID As Long = 0) As System.Text.StringBuilder
         Dim sSQL As New System.Text.StringBuilder
         Try
-            Dim lPickActivityEnumCustOrd As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.NumField1, False)
-            Dim lDespatchActivityEnumCustOrd As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.NumField1, False)
+            Dim lPickActivityEnumCustOrd As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.PartPicked, ReturnTypes.NumField1, False)
+            Dim lDespatchActivityEnumCustOrd As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Picked, ReturnTypes.NumField1, False)
 
             Dim lOrigBinLocationType As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", eBinLocationType.OriginalType, ReturnTypes.NumField1, False)
             Dim lNormalBinLocationType As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", eBinLocationType.NormalType, ReturnTypes.NumField1, False)
@@ -1264,9 +1264,9 @@ Public Class clsServerQueue
 
             ' Orders that need delivery go to Delivered; all others go to Dispatched.
             If typOrder.DeliveryRequired = YesNoType.Yes Then
-                typOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Delivered, ReturnTypes.NumField1, False)
+                typOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Delivered, ReturnTypes.NumField1, False)
             Else
-                typOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Dispatched, ReturnTypes.NumField1, False)
+                typOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Despatched, ReturnTypes.NumField1, False)
             End If
 
             For Each typCustomerOrderLine As cls_CustomerOrderLine In typOrder.CustomerOrderLines
@@ -1668,7 +1668,7 @@ Public Class clsServerQueue
                 ' returns True. ProcessEntry then deletes the queue entry with no retry, and the
                 ' staged bulk-pick rows stay.
                 Select Case clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CLng(.Item("StatusID")), ReturnTypes.NumField1, False)
-                    Case eCustomerOrderPhysicalStatus.Picking, eCustomerOrderPhysicalStatus.PartPickComplete
+                    Case eCustOrdPhysicalStatus.PickJobGenerated, eCustOrdPhysicalStatus.PartPicked
                         If .Item("AssignedToID") <> typServerQueue.UserID Then
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception("Unable to pick order no " & .Item("SlipNumber") & "as it has been assigned to another user."), MsgBoxStyle.Critical)
                             Return True
@@ -1686,19 +1686,19 @@ Public Class clsServerQueue
             sSQL.AppendLine(" DELETE CustomerOrderBatchDetail FROM CustomerOrderBatchDetail ")
             sSQL.AppendLine(" INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderBatchDetail.CustomerOrderID ")
             sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID & " AND QtyShipped <> 0 ")
-            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
+            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
             sSQL.AppendLine(" AND CustomerOrderBatchDetail.QtyOrdered = 0 ")
             sSQL.AppendLine("UPDATE CustomerOrderBatchDetail SET QtyShipped = 0, SOHQtyShipped = 0, ProdWHBatchBinID = 0")
             sSQL.AppendLine(", QtyPicked = 0 ")
             sSQL.AppendLine(" FROM CustomerOrderBatchDetail ")
             sSQL.AppendLine(" INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderBatchDetail.CustomerOrderID ")
             sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID & " AND (QtyShipped <> 0 OR QtyPicked <> 0) ")
-            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
+            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
 
             sSQL.AppendLine(" DELETE CustomerOrderPackage FROM CustomerOrderPackage ")
             sSQL.AppendLine(" INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderPackage.CustomerOrderID ")
             sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID)
-            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
+            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
 
             sSQL.AppendLine(" UPDATE CustomerOrderLine SET QtyShipped = 0, BackOrderQty = CASE WHEN CustomerOrder.AllowPartialBackorders = 0 THEN")
             sSQL.AppendLine(vbTab & "  0  ")
@@ -1708,7 +1708,7 @@ Public Class clsServerQueue
             sSQL.AppendLine(" FROM CustomerOrderLine ")
             sSQL.AppendLine(" INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID ")
             sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID)
-            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
+            sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
 
             If bSuccess Then bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL.ToString)
             sSQL.Clear()
@@ -1779,15 +1779,15 @@ Public Class clsServerQueue
             ' Part pick: the orders and the slip go to PartPickComplete and are released.
             ' SOHQtyShipped per batch bin is added back onto ReservedQty.
             If bSuccess And typServerQueue.ActionEnum = eCustomerOrderBulkPickStockAction.PartPickCustOrderBulk Then
-                sSQL.Append(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.NumField1, False))
+                sSQL.Append(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.PartPicked, ReturnTypes.NumField1, False))
                 sSQL.Append(", AssignedToID = 0 ")
                 sSQL.Append(", LastUpdated = getdate() ")
                 sSQL.Append(" WHERE BulkPickSlipID = " & lBulkPickSlipID)
-                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
+                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
                 bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL.ToString)
                 sSQL.Clear()
 
-                sSQL.Append(" UPDATE CustomerOrderBulkSlip SET StatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PartPickComplete, ReturnTypes.NumField1, False))
+                sSQL.Append(" UPDATE CustomerOrderBulkSlip SET StatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.PartPicked, ReturnTypes.NumField1, False))
                 sSQL.Append(", AssignedToID = 0 ")
                 sSQL.Append(", LastUpdated = getdate() ")
                 sSQL.AppendLine(" WHERE ID = " & lBulkPickSlipID)
@@ -1842,7 +1842,7 @@ Public Class clsServerQueue
                 sSQL.AppendLine("  FROM CustomerOrder")
                 sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID & ") AS Lines ON Lines.CustomerOrderID = CustomerOrder.ID")
                 sSQL.AppendLine(" WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickSlipID)
-                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
+                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
 
 
                 If bSuccess Then bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL.ToString)
@@ -1878,9 +1878,9 @@ Public Class clsServerQueue
             If bSuccess And typServerQueue.ActionEnum = eCustomerOrderBulkPickStockAction.PickCustOrderBulk Then
 
 
-                sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.PickComplete, ReturnTypes.NumField1, False))
+                sSQL.AppendLine(" UPDATE CustomerOrder SET OperationalStatusID = " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Picked, ReturnTypes.NumField1, False))
                 sSQL.AppendLine(" WHERE BulkPickSlipID = " & lBulkPickSlipID)
-                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
+                sSQL.AppendLine(" AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ReturnTypes.NumField1, False))
                 bSuccess = typConnection.dbcConnector.ExecSQL(sSQL.ToString)
                 sSQL.Clear()
 
@@ -1992,7 +1992,7 @@ Public Class clsServerQueue
             SQL += " FROM CustomerOrder "
             SQL += " LEFT JOIN TMS_Consignment ON TMS_Consignment.ID = CustomerOrder.ConsignmentID "
             SQL += " WHERE CustomerOrder.BulkPickSlipID = " & lBulkPickingSlipID
-            SQL += " AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typconnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustomerOrderPhysicalStatus.Cancelled, ReturnTypes.NumField1, False)
+            SQL += " AND CustomerOrder.OperationalStatusID <> " & clsParamVar.GetID(typconnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ReturnTypes.NumField1, False)
             SQL += " ) AS Lines where ConsignmentID <> 0 "
             SQL += " Order By OrderPosition "
 
@@ -2149,7 +2149,7 @@ Public Class clsServerQueue
             End Select
 
             bSuccess = typConnection.dbcConnector.BeginTransaction
-            If clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(lBulkSlipID, typConnection).StatusID = eCustomerOrderPhysicalStatus.Deleted Then Return True
+            If clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(lBulkSlipID, typConnection).StatusID = eCustOrdPhysicalStatus.Deleted Then Return True
             If bSuccess = False Then Return False
             'Update tables
 

@@ -588,14 +588,14 @@ Public Class clsStockOrder
         Try
             Dim typCustomerOrder As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrder(typStockOrder.CustomerOrderID, typConnection, False)
 
-            If typCustomerOrder.OperationalStatusID <> clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CustomerOrderPhyStatus.FullyAllocated) Then Return True
+            If typCustomerOrder.OperationalStatusID <> clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Allocated) Then Return True
 
             Dim dsLines As DataSet = clsCustomerOrderLine.GetCustomerLines(typCustomerOrder, typConnection, False)
             Dim dsBatchDetails As DataSet = clsCustomerOrderBatchDetail.GetCustomerOrderBatchDetails(typCustomerOrder, typConnection)
 
             If clsCustomerOrderLine.PopulateOrderLines(typCustomerOrder, dsLines, dsBatchDetails, typConnection) = False Then Return False
 
-            typCustomerOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", CustomerOrderPhyStatus.PartAllocated)
+            typCustomerOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.PartAllocated)
 
             If clsCustomerOrder.PopulateAllocationsAndStatus(typCustomerOrder, typConnection) = False Then Return True
 

@@ -1448,9 +1448,9 @@ Public Class clsStocktake
                 sSQLString &= " AND StocktakeLines.ProductID = CustomerOrderLine.ProductID " & vbNewLine
                 ' Only orders on hold are flagged, plus confirmed orders when
                 ' ALLOCATE_CONFIRMED_ORDERS is Yes.
-                sSQLString &= " WHERE CustomerOrder.OperationalStatusID IN( " & clsParamVar.GetID(typConnection, clsParamName.CustomerOrderStatus, clsCustomerOrder.Enum_PhysicalStatus.Orders_On_hold, ReturnTypes.NumField1) & vbNewLine
+                sSQLString &= " WHERE CustomerOrder.OperationalStatusID IN( " & clsParamVar.GetID(typConnection, clsParamName.CustomerOrderStatus, eCustOrdPhysicalStatus.OnHold, ReturnTypes.NumField1) & vbNewLine
                 If clsClientPreferences.GetClientPrefDefaultID("ALLOCATE_CONFIRMED_ORDERS", typConnection) = clsYesNoVar.Yes(typConnection) Then
-                    sSQLString &= ", " & clsParamVar.GetID(typConnection, clsParamName.CustomerOrderStatus, clsCustomerOrder.Enum_PhysicalStatus.Confirmed, ReturnTypes.NumField1)
+                    sSQLString &= ", " & clsParamVar.GetID(typConnection, clsParamName.CustomerOrderStatus, eCustOrdPhysicalStatus.Confirmed, ReturnTypes.NumField1)
                 End If
                 sSQLString &= ") " & vbNewLine
 

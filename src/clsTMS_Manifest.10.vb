@@ -21,8 +21,8 @@ Partial Public Class clsTMS_Manifest
             sSQL &= " INNER JOIN CustomerOrder ON CustomerOrder.ID = TMS_Consignment.CustomerOrderID "
             sSQL &= " WHERE TMS_ManifestLine.ManifestID = " & lManifestID
             ' Every order whose status is not one of these two is returned and reported.
-            sSQL &= " AND CustomerOrder.OperationalStatusID NOT IN( " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", clsCustomerOrder.e_PhysicalStatus.Physical_Cancelled, ManageParameters.ReturnTypes.NumField1)
-            sSQL &= ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", clsCustomerOrder.e_PhysicalStatus.Physical_Failed_Courier_Pickup, ManageParameters.ReturnTypes.NumField1)
+            sSQL &= " AND CustomerOrder.OperationalStatusID NOT IN( " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
+            sSQL &= ", " & clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.FailedCourierPickup, ManageParameters.ReturnTypes.NumField1)
             sSQL &= ")"
             sSQL &= " GROUP BY CustomerOrder.OrderNo, CustomerOrder.BackOrderNo "
 

@@ -11,4 +11,5 @@ Public Enum eCustOrdFinancialStatus
     Processed
     NonInvoiceable
     Cancelled_not_paid = 9
+    InTransit = 10
 End Enum

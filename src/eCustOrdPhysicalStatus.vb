@@ -13,6 +13,7 @@ Public Enum eCustOrdPhysicalStatus
     ''' </summary>
     [Exception]
     Merged
+    Deleted = 12
     OpenPickTickets = 13
     Awaiting_Picking = 14
     Unallocated = 15
@@ -20,4 +21,12 @@ Public Enum eCustOrdPhysicalStatus
     Complete = 17
     DespatchNoteCreated = 18
     FundingConfirmed = 19
+    BulkPickComplete = 20
+    BulkPickAssignedComplete = 21
+    OnHold = 22
+    FailedCourierPickup = 23
+    PartAllocated = 24
+    Composing = 25
+    Checking = 26
+    ReadyForDespatch = 27
 End Enum

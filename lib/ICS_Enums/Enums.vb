@@ -105,15 +105,6 @@ Public Enum eInternalPricingCodes
     TransportConMin = 2
 End Enum
 
-''' <summary>
-''' The Numfield1 of a CUSTOMER_ORDER_PHYSICAL_STATUS row; Merged is 11 as in DBStructure's
-''' eCustOrdPhysicalStatus, Deleted follows it.
-''' </summary>
-Public Enum enumCustomerOrderPhysicalStatus
-    Merged = 11
-    Deleted = 12
-End Enum
-
 ''' <summary>Parameter names (the Param column of the PARAM table).</summary>
 Public Class enumParameters
     Public Const CASH_RECEIPT_STATUS As String = "CASH_RECEIPT_STATUS"
