@@ -30,9 +30,9 @@ Partial Public Class clsInvoice
                sSQL_Cr_Transaction = ""
                '#########Set the financial Statuses
                If _lSalesOrdPricedStatusID = 0 Then
-                   _lSalesOrdPricedStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.NumField1, cls_WMS_Status.SalesOrderFinancialStatus.InvoiceRaisedForSalesOrder, ManageParameters.SearchParam_SortByTypes.ID))
-                   _lSalesOrdCancelledFinStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.NumField1, cls_WMS_Status.SalesOrderFinancialStatus.Cancelled, ManageParameters.SearchParam_SortByTypes.ID))
-                   _lSalesOrdCancelledPhysStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.NumField1, cls_WMS_Status.SalesOrderOperationalStatus.CancelledDespatch, ManageParameters.SearchParam_SortByTypes.ID))
+                   _lSalesOrdPricedStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.NumField1, eSalesOrdFinancialStatus.Invoiced, ManageParameters.SearchParam_SortByTypes.ID))
+                   _lSalesOrdCancelledFinStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_FINANCIAL_STATUS", ManageParameters.SearchParam_Types.NumField1, eSalesOrdFinancialStatus.Cancelled, ManageParameters.SearchParam_SortByTypes.ID))
+                   _lSalesOrdCancelledPhysStatusID = Val(typConnection.prmParameters.GetParamID("SALES_ORDER_PHYSICAL_STATUS", ManageParameters.SearchParam_Types.NumField1, eSalesOrdPhysicalStatus.Cancelled, ManageParameters.SearchParam_SortByTypes.ID))
                End If
 
                ' Only credit notes are checked for returned stock. A plain invoice never produces
@@ -152,7 +152,7 @@ Partial Public Class clsInvoice
                If _lPurchaseCreditPricedStatusID = 0 Then
                    ' This is cached the same way as the sales order IDs. Zero means not loaded,
                    ' and a failed lookup is retried on the next call.
-                   _lPurchaseCreditPricedStatusID = Val(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, cls_WMS_Status.PurchaseCreditFinancialStatus.InvoiceRaisedForPurchaseCredit, ManageParameters.SearchParam_SortByTypes.ID))
+                   _lPurchaseCreditPricedStatusID = Val(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, ePurchaseCreditFinStatus.Invoiced, ManageParameters.SearchParam_SortByTypes.ID))
                End If
 
                'OK, set the purchase credit into the correct index

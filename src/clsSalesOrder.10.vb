@@ -211,7 +211,7 @@ Partial Public Class clsSalesOrder
             strSql &= " LEFT JOIN Param ON Param.ID = SO.OperationalStatusID "
             ' Orders whose status has no Param row are excluded by this filter despite the LEFT
             ' JOIN.
-            strSql &= " WHERE Param.Numfield1 <= " & CInt(eSalesOrderStatus.Picking_On_Hold)
+            strSql &= " WHERE Param.Numfield1 <= " & CInt(eSalesOrdPhysicalStatus.Picked)
 
             GetCurrentSalesOrder = Populate_SalesOrder(typConnection.dbcConnector.GetDataSet(strSql), typConnection)
             With GetCurrentSalesOrder
@@ -346,12 +346,12 @@ Partial Public Class clsSalesOrder
                 typSalesOrder = clsSalesOrder.GetSalesOrderDetail(lKey, typConnection)
                 ' Maps the stored status ID to its enum through the parameter table.
                 Select Case clsParamVar.GetEnum(typConnection, "SALES_ORDER_PHYSICAL_STATUS", typSalesOrder.OperationalStatusID)
-                    Case eSalesOrderStatus.Part_Despatch, eSalesOrderStatus.Picking_On_Hold
+                    Case eSalesOrdPhysicalStatus.PartPicked, eSalesOrdPhysicalStatus.Picked
                         If clsRecordLock.CheckLock(_lLockTypeID, lKey, False, typConnection, strCurrentUser) Then
                             sbdOrders.AppendLine(typConnection.chlHandler.GetMLMessage("clsSalesOrder_21", {dicSalesOrders(lKey), strCurrentUser}))
                             lstInvalidOrders.Add(lKey)
                         Else
-                            typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrderStatus.Despatch_In_Process)
+                            typSalesOrder.OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Despatched)
                             typSalesOrder.DespatchDate = Today
                             ' Relies on the lines already loaded by GetSalesOrderDetail.
                             SetCreateBackOrderFlag(typSalesOrder, typConnection)
@@ -365,13 +365,13 @@ Partial Public Class clsSalesOrder
                             ' Keys come from a dictionary, so Add never meets a duplicate here.
                             dicSalesOrderCache.Add(lKey, typSalesOrder)
                         End If
-                    Case eSalesOrderStatus.Despatch_In_Process
+                    Case eSalesOrdPhysicalStatus.Despatched
                         sbdOrders.AppendLine(typConnection.chlHandler.GetMLMessage("clsSalesOrder_15", {dicSalesOrders(lKey)}))
                         lstInvalidOrders.Add(lKey)
-                    Case eSalesOrderStatus.Order_Entry, eSalesOrderStatus.Picking_Active
+                    Case eSalesOrdPhysicalStatus.Entered, eSalesOrdPhysicalStatus.PickJobGenerated
                         sbdOrders.AppendLine(typConnection.chlHandler.GetMLMessage("clsSalesOrder_16", {dicSalesOrders(lKey)}))
                         lstInvalidOrders.Add(lKey)
-                    Case eSalesOrderStatus.Invoiced
+                    Case eSalesOrdPhysicalStatus.Invoiced
                         sbdOrders.AppendLine(typConnection.chlHandler.GetMLMessage("clsSalesOrder_17", {dicSalesOrders(lKey)}))
                         lstInvalidOrders.Add(lKey)
                     Case Else

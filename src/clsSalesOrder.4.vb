@@ -538,12 +538,12 @@ Partial Public Class clsSalesOrder
             typConsignment.ConsignmentLines = clsConsignmentLine.GetConsignmentLines(typConsignment.ID, typConnection, clsConsignmentLine.EnumConsignmentLineTable.ConsignmentLine, False)
 
             'enums - Entered/Future = 1, Back Order = 2, Entered/Waiting = 3, Part Picked/Shippped = 4, Part Received = 5, Fully Delivered  = 6
-            Select Case CType(clsParamVar.GetEnum(typConnection, "SALES_ORDER_PHYSICAL_STATUS", typSalesOrder.OperationalStatusID, ManageParameters.ReturnTypes.NumField1, False), typEnums.eSalesOrderOptStat)
-                Case typEnums.eSalesOrderOptStat.Entered_Future, typEnums.eSalesOrderOptStat.Back_Order 'if the "physical" status is equal to 1 or 2
+            Select Case CType(clsParamVar.GetEnum(typConnection, "SALES_ORDER_PHYSICAL_STATUS", typSalesOrder.OperationalStatusID, ManageParameters.ReturnTypes.NumField1, False), eSalesOrdPhysicalStatus)
+                Case eSalesOrdPhysicalStatus.Entered, eSalesOrdPhysicalStatus.Confirmed 'if the "physical" status is equal to 1 or 2
                     bShippedQty = False
-                Case typEnums.eSalesOrderOptStat.Entered_Waiting, typEnums.eSalesOrderOptStat.Part_Picked_Shipped, typEnums.eSalesOrderOptStat.Part_Received ' 3, 4, or 5
+                Case eSalesOrdPhysicalStatus.PickJobGenerated, eSalesOrdPhysicalStatus.PartPicked, eSalesOrdPhysicalStatus.Picked ' 3, 4, or 5
                     bShippedQty = True
-                Case typEnums.eSalesOrderOptStat.Fully_Delivered ' 6
+                Case eSalesOrdPhysicalStatus.Despatched ' 6
                     bShippedQty = True
             End Select
 

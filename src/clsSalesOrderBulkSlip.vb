@@ -445,8 +445,8 @@ Public Class clsSalesOrderBulkSlip
 
                     'Only attempt to autopick orders that are 'Unpicked' or 'Partial'
                     Select Case clsParamVar.GetEnum(typConnection, "SALES_ORDER_PHYSICAL_STATUS", typSalesOrder.OperationalStatusID)
-                        Case ENUM_SO_PHYSICAL_STATUS.Unpicked
-                        Case ENUM_SO_PHYSICAL_STATUS.Partial
+                        Case eSalesOrdPhysicalStatus.Confirmed
+                        Case eSalesOrdPhysicalStatus.PartPicked
                         Case Else
                             ' Orders not Unpicked or Partial are handled without picking. They
                             ' are either stamped with this slip's ID and kept for printing, or
@@ -492,7 +492,7 @@ Public Class clsSalesOrderBulkSlip
                 If Not bOK Or lstSalesOrders.Count = 0 Then
 
                     'Reverse all the orders back who have states changed
-                    Dim lUnpickedStatusID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", ENUM_SO_FINANCIAL_STATUS.Unpicked)
+                    Dim lUnpickedStatusID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.NonInvoiced)
 
                     ' Only orders picked in this run are reversed, back to the Unpicked status
                     ' ID. The slip record is then deleted.
@@ -641,7 +641,7 @@ Public Class clsSalesOrderBulkSlip
 
             With typSalesOrder
                 ' The order is marked Picked even when some lines were only partly picked.
-                .OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", ENUM_SO_PHYSICAL_STATUS.Picked)
+                .OperationalStatusID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Picked)
                 .BulkPickSlipID = lBulkSlipID
                 .OrderPrinted = DBConnector.YesNoType.Yes
             End With

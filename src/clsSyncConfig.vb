@@ -1214,9 +1214,9 @@ Public Class clsSyncConfig
             stbSQL.AppendLine(GetSQL_GUIDValues(lstProcessResults))
             stbSQL.AppendLine(") AS RESULTS(GUID) ON RESULTS.GUID = SalesOrderLine.GUID ")
 
-            stbSQL.AppendLine(" WHERE SalesOrder.OperationalStatusID IN (" & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Complete), ReturnTypes.NumField1, False))
-            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Invoiced), ReturnTypes.NumField1, False))
-            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Action), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine(" WHERE SalesOrder.OperationalStatusID IN (" & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(eSalesOrdPhysicalStatus.Complete), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(eSalesOrdPhysicalStatus.Invoiced), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(eSalesOrdPhysicalStatus.Action), ReturnTypes.NumField1, False))
             stbSQL.AppendLine(")")
 
             typConnection.dbcConnector.ExecSQL(stbSQL.ToString)

@@ -171,13 +171,6 @@ Public Enum eValAdvText
     EnforceEmptyAndExact = 3
 End Enum
 
-''' <summary>The Numfield1 of a SALES_ORDER_PHYSICAL_STATUS parameter row.</summary>
-Public Enum enumLANTAVIAStockStatus
-    Action = 1
-    Complete = 2
-    Invoiced = 3
-End Enum
-
 ''' <summary>The Numfield1 of a DOCUMENT_REF_TYPE row, as in DBStructure's eDocumentReferenceType.</summary>
 Public Enum enumLANTAVIAInvoiceStatus
     Invoice = 1

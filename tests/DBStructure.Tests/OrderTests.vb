@@ -113,6 +113,24 @@ Public Class OrderTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ForecastSalesOrderIsListedAmongItsCustomersForecasts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lForecastID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Forecast)
+        Dim lEnteredID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        Dim lForecastOrderID As Long = AddSalesOrder(typConnection, "SO000009", lForecastID)
+        AddSalesOrder(typConnection, "SO000010", lEnteredID)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [SalesOrder] SET [WarehouseID] = 3, [DestinationID] = 5", New Hashtable))
+
+        ' The forecast status found through eSalesOrdPhysicalStatus is the one the forecast list reads.
+        Dim lstForecasts As List(Of cls_SalesOrder) = clsSalesOrder.GetForecastSalesOrders("", typConnection, 12, 3, 5)
+
+        Assert.Equal(1, lstForecasts.Count)
+        Assert.Equal(lForecastOrderID, lstForecasts(0).ID)
+        Assert.Empty(clsSalesOrder.GetForecastSalesOrders("", typConnection, 12, 3, 5, lForecastOrderID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>A sundry purchase request of one line, its receiver at a new address.</summary>
     Private Shared Function NewSundryRequest() As cls_PurchaseRequest
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True,
