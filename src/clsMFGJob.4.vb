@@ -21,8 +21,8 @@ Partial Public Class clsMFGJob
             Dim htOldPartyDetailToNewPartyDetail As New Hashtable
             Dim i As Integer
             Dim lJobID As Long = typJob.ID
-            Dim eNewStatus As eMFGJobStatus
-            Dim eOldStatus As eMFGJobStatus
+            Dim eNewStatus As ICS_Enums.MFG_JOB_STATUS
+            Dim eOldStatus As ICS_Enums.MFG_JOB_STATUS
             Dim bIsForecast As Boolean
             Dim bWasForecast As Boolean
 
@@ -45,13 +45,13 @@ Partial Public Class clsMFGJob
             ' The rollback uses the old status's forecast flag and the commit uses the new one. A
             ' job moving into or out of Forecast therefore reverses the Fcst columns it filled
             ' before and fills the right columns now.
-            If eNewStatus = eMFGJobStatus.Forecast Then bIsForecast = True
-            If eOldStatus = eMFGJobStatus.Forecast Then bWasForecast = True
+            If eNewStatus = ICS_Enums.MFG_JOB_STATUS.Forecast Then bIsForecast = True
+            If eOldStatus = ICS_Enums.MFG_JOB_STATUS.Forecast Then bWasForecast = True
 
             'Rollback Commitments
             If bUpdateCommittedStock = True Then
                 'Cancel, Complete and Forecast Change
-                If eOldStatus = eMFGJobStatus.Complete OrElse eOldStatus = eMFGJobStatus.InProcess OrElse eOldStatus = eMFGJobStatus.Released OrElse eOldStatus = eMFGJobStatus.Forecast Then
+                If eOldStatus = ICS_Enums.MFG_JOB_STATUS.CLOSED OrElse eOldStatus = ICS_Enums.MFG_JOB_STATUS.STARTED OrElse eOldStatus = ICS_Enums.MFG_JOB_STATUS.Issued OrElse eOldStatus = ICS_Enums.MFG_JOB_STATUS.Forecast Then
                     sSQL = GetSQL_RollbackCommitments(typJob, bWasForecast)
                 End If
             End If
@@ -69,7 +69,7 @@ Partial Public Class clsMFGJob
             'Commit Stock
             If bUpdateCommittedStock = True Then
                 'Complete, In Process, Released and Forecast
-                If eNewStatus = eMFGJobStatus.Complete OrElse eNewStatus = eMFGJobStatus.InProcess OrElse eNewStatus = eMFGJobStatus.Released OrElse eNewStatus = eMFGJobStatus.Forecast Then
+                If eNewStatus = ICS_Enums.MFG_JOB_STATUS.CLOSED OrElse eNewStatus = ICS_Enums.MFG_JOB_STATUS.STARTED OrElse eNewStatus = ICS_Enums.MFG_JOB_STATUS.Issued OrElse eNewStatus = ICS_Enums.MFG_JOB_STATUS.Forecast Then
                     ' CommitStock reads the in-memory Processes, not the rows just deleted, so it
                     ' can run before they are reinserted.
                     bOK = CommitStock(typJob, bIsForecast)
@@ -121,7 +121,7 @@ Partial Public Class clsMFGJob
                     ' quantity marks a replaced product. The process is passed on with its new ID
                     ' already set.
                     If typCurrProcess.Quantity < 0 And bIsComplete = False Then
-                        If eNewStatus = eMFGJobStatus.Scheduled Or eNewStatus = eMFGJobStatus.Forecast Then
+                        If eNewStatus = ICS_Enums.MFG_JOB_STATUS.Scheduled Or eNewStatus = ICS_Enums.MFG_JOB_STATUS.Forecast Then
                             clsProcess.UpdateMFG_JobReplaceProductID(typCurrProcess)
                         End If
                     End If
@@ -185,7 +185,7 @@ Partial Public Class clsMFGJob
             ' For any other status, completion lines are only deleted, never reinserted, and stock
             ' levels are left alone.
             Select Case eNewStatus
-                Case eMFGJobStatus.InProcess, eMFGJobStatus.Complete, eMFGJobStatus.Released, eMFGJobStatus.Forecast
+                Case ICS_Enums.MFG_JOB_STATUS.STARTED, ICS_Enums.MFG_JOB_STATUS.CLOSED, ICS_Enums.MFG_JOB_STATUS.Issued, ICS_Enums.MFG_JOB_STATUS.Forecast
                     If bOK = False Then Return False
 
                     If typJob.CompletionLines Is Nothing Then

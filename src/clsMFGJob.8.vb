@@ -22,10 +22,10 @@ Partial Public Class clsMFGJob
             Dim dsMFGJob As DataSet
             Dim strSQL As String = ""
             Dim strStatus As String = ""
-            strStatus = Val(clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", MFGJobstatuses.JOBSTATUS_RELEASED))
+            strStatus = Val(clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Issued))
             ' Only released and partially completed jobs count; a job in any other status yields
             ' no rows.
-            strStatus &= ", " & clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", MFGJobstatuses.JOBSTATUS_PARTIAL_COMPLETION)
+            strStatus &= ", " & clsParamVar.GetID(_typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.PartialCompletion)
 
             'Get the Main Production Job Commitments, Add the SOH and Decrement by Pick Line Committments 
             strSQL = "SELECT SUM(SOHQuantity) AS SOHQuantity, ProductID " & vbCrLf

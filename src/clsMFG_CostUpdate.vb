@@ -626,7 +626,7 @@ Public Class clsMFG_CostUpdate
             ' With this filter no returned group can have a zero summed quantity; the CASE
             ' expressions above only guard the division.
             sSQL &= " WHERE CompletedQuantity > 0 "
-            sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", mdlParameter.paramMFG_JOB_STATUS.UPDATED, CType(4, ManageParameters.ReturnTypes), False)
+            sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.UPDATED, CType(4, ManageParameters.ReturnTypes), False)
             If dteOldDate.Year > 1 Then
                 ' Compared on the date part only, so jobs completed earlier on the same day as the
                 ' last update are still counted.

@@ -131,14 +131,19 @@ Public Enum EnumTaskScheduleTaskTypes
     CreateFromForm_ExportFormat = 39
 End Enum
 
-''' <summary>The Numfield1 of an MFG_JOB_STATUS parameter row (6 is the forecast status).</summary>
+''' <summary>The Numfield1 of an MFG_JOB_STATUS parameter row, as DBStructure's clsMFGJob reads it: 3 scheduled, 5 in
+''' production, 6 completed, -1 cancelled.</summary>
 Public Enum MFG_JOB_STATUS
+    Cancelled = -1
     Issued = 1
     On_Job = 2
-    STARTED = 3
+    Scheduled = 3
     PART_ALLOCATED = 4
-    CLOSED = 5
-    Cancelled = 7
+    STARTED = 5
+    CLOSED = 6
+    Forecast = 7
+    PartialCompletion = 8
+    UPDATED = 9
 End Enum
 
 ''' <summary>

@@ -28,7 +28,7 @@ Public Class MfgJobTests
     <Fact>
     Public Sub InsertedJobIsSavedWithItsProcessesAndOperations()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", eMFGJobStatus.Scheduled)
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
@@ -56,7 +56,7 @@ Public Class MfgJobTests
 
     ''' <summary>A released job for 10 of the frame: process 0 is the frame itself, process 1 takes 4 tubes a frame. Stock rows for both in warehouse 3.</summary>
     Private Shared Function NewReleasedJob(typConnection As clsConnectionVars, ByRef lFrame As Long, ByRef lTube As Long) As cls_MFG_Job
-        Dim lReleasedID As Long = SeedStatus(typConnection, "RELEASED", eMFGJobStatus.Released)
+        Dim lReleasedID As Long = SeedStatus(typConnection, "RELEASED", ICS_Enums.MFG_JOB_STATUS.Issued)
         lFrame = SeedProduct(typConnection, "FRAME")
         lTube = SeedProduct(typConnection, "TUBE")
         For Each lProductID In {lFrame, lTube}
