@@ -213,7 +213,7 @@ Public Class clsFuelTransaction
             ' ODOMETER_READ_TYPE config entry before any of them runs.
             If typTMS_FuelTransaction._OdoReadingTypeID = 0 Then
                 typTMS_FuelTransaction._OdoReadingTypeID = CType(typConnection.prmParameters.GetParamID("ODOMETER_READ_TYPE",
-                        ManageParameters.SearchParam_Types.NumField1, CStr(e_ODOREADDING_TYPE.e_OdoReadType_OTHER), ManageParameters.SearchParam_SortByTypes.NumField1), Long)
+                        ManageParameters.SearchParam_Types.NumField1, CStr(eOdomReadingType.Other), ManageParameters.SearchParam_SortByTypes.NumField1), Long)
             End If
 
             ' When this returns False no reading is written, and the indicated odometer stands in
@@ -339,7 +339,7 @@ Public Class clsFuelTransaction
             ' distance queries use it.
             If typTMS_FuelTransaction._OdoReadingTypeID = 0 Then
                 typTMS_FuelTransaction._OdoReadingTypeID = CType(typConnection.prmParameters.GetParamID("ODOMETER_READ_TYPE",
-                            ManageParameters.SearchParam_Types.NumField1, CStr(e_ODOREADDING_TYPE.e_OdoReadType_OTHER), ManageParameters.SearchParam_SortByTypes.NumField1), Long)
+                            ManageParameters.SearchParam_Types.NumField1, CStr(eOdomReadingType.Other), ManageParameters.SearchParam_SortByTypes.NumField1), Long)
             End If
 
             bFillOdometer = PopulateReading(typTMS_FuelTransaction, typOdometerReading, typConnection)
