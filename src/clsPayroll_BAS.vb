@@ -257,7 +257,7 @@ Public Class clsPayroll_BAS
 
                         ' This check runs for every row before any SQL executes, so one locked
                         ' period blocks the whole cancel.
-                        If typBasPeriod.PeriodStatusID = clsParamVar.GetID(typConnection, "BAS_PERIOD_STATUS", BasPeriodStatus.Locked, ReturnTypes.NumField1, False) Then
+                        If typBasPeriod.PeriodStatusID = clsParamVar.GetID(typConnection, "BAS_PERIOD_STATUS", eBAS_PeriodStatus.CLOSED, ReturnTypes.NumField1, False) Then
                             typConnection.chlHandler.MLMsg_Handler("CancelManualBAS_1", vbExclamation)
                             GoTo ExitFunction
                         End If
