@@ -10,4 +10,6 @@ Public Enum StockOrderStatus
     OnHold = 6
     PendingPickup = 7
     PickupCancelled = 8
+    ReceiptedInternally = 9
+    BatchComplete = 10
 End Enum

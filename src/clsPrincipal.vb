@@ -792,9 +792,9 @@ Optional ByVal sCondition As String = "") As String
             ' Stock orders count in these three receipt states, Complete among them. A product on
             ' a completed stock order is therefore counted as active even with no stock on hand.
             sSql &= " AND   Stat.Numfield1 IN ( "
-            sSql &= eReceiptStatus.New_Stock_Order & ", "
-            sSql &= eReceiptStatus.Processing & ", "
-            sSql &= eReceiptStatus.Complete & ") "
+            sSql &= StockOrderStatus.Entered & ", "
+            sSql &= StockOrderStatus.PartReceived & ", "
+            sSql &= StockOrderStatus.Receipted & ") "
         Catch ex As Exception
             sSql = "EXEC LogCriticalError '" & MethodBase.GetCurrentMethod.Name & "'"
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)

@@ -1380,7 +1380,7 @@ Public Class clsServerQueue
             If bReceiptAll = False Then
                 Dim dtsStockOrder As DataSet = typConnection.dbcConnector.GetDataSet("SELECT StatusID FROM StockOrder WHERE ID = " & lOrderID)
                 If typConnection.dbcConnector.DatasetIsEmpty(dtsStockOrder) = TrueFalseErrorType.False Then
-                    If dtsStockOrder.Tables(0).Rows(0)("StatusID") = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.ReceiptedInternally, ReturnTypes.NumField1, False) Then
+                    If dtsStockOrder.Tables(0).Rows(0)("StatusID") = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.ReceiptedInternally, ReturnTypes.NumField1, False) Then
 
                         'Everything has already been saved, so we do not need to re-process this. 
                         Return True
@@ -1493,7 +1493,7 @@ Public Class clsServerQueue
             If bSuccess = True And bReceiptAll = True Then
                 ' Sets the status back to Created and releases the order (AssignedToID 0). Returns
                 ' are not re-applied.
-                sSQL.Append("UPDATE StockOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.Created, ReturnTypes.NumField1, False))
+                sSQL.Append("UPDATE StockOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Entered, ReturnTypes.NumField1, False))
                 sSQL.AppendLine(", LastUpdated = GetDate(), AssignedToID = 0 ")
                 sSQL.AppendLine("WHERE ID = " & lOrderID)
 
@@ -1518,7 +1518,7 @@ Public Class clsServerQueue
 
                     'sort the  order header update and do it here
                     If bSuccess Then
-                        sSQL.Append("UPDATE StockOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", eStockOrderStatus.ReceiptedInternally, ReturnTypes.NumField1, False))
+                        sSQL.Append("UPDATE StockOrder SET StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.ReceiptedInternally, ReturnTypes.NumField1, False))
                         sSQL.AppendLine(", LastUpdated = GetDate(), ReceiptedByID = " & typServerQueue.UserID & ", AllItemsScanned = 0 ")
 
                         ' ReceiptDate becomes now unless STOCK_REQUIRES_RELEASE is Yes and the

@@ -182,7 +182,7 @@ Public Class clsStockOrderReceiptLabels
 
             'get the html label for all stock on the SO
             Dim lStatusID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS",
-                                                        clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
+                                                        StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
             ' The first row's status picks the template for every row. All rows come from the same
             ' stock order, so they share one status. An empty dataset makes Rows(0) throw, which
             ' is reported, and Print then returns False.
@@ -537,7 +537,7 @@ Public Class clsStockOrderReceiptLabels
 
             'Get Defaults
             Dim mdvVariables As New clsDefaultValueVar(typConnection, "STOCK_ORDER")
-            Dim lStatusID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
+            Dim lStatusID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
             mdvVariables.GetValue_DefaultValue("LABEL_STORAGE_UOM") '1=Default, 0=Highest
 
             'Get the most recent stock
@@ -563,7 +563,7 @@ Public Class clsStockOrderReceiptLabels
             sSQL &= " INNER JOIN StockOrderLine ON StockOrderLine.StockOrderID = StockOrder.ID "
             sSQL &= " AND StockOrderLine.ProductID = " & typProdWHBatchBin.ProductID
             sSQL &= " AND StockOrder.WarehouseID = " & typProdWHBatchBin.WarehouseID
-            sSQL &= " AND StockOrder.StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", clsStockOrderDeclaration.StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
+            sSQL &= " AND StockOrder.StatusID = " & clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.BatchComplete, ReturnTypes.NumField1, False)
             sSQL &= " INNER JOIN StockOrderBatchDetail AS StockOrderBatch ON StockOrderBatch.StockOrderLineID = StockOrderLine.ID  "
             sSQL &= " AND StockOrderBatch.SerialBatch = " & typConnection.dbcConnector.Str2SQL(typProdWHBatchBin.Serial_Batch)
             ' Mapping NULL to the same fixed date on both sides makes an unset date in the bin
