@@ -133,7 +133,7 @@ Private Shared _lLockTypeID As Long
             typPickJob.LastUpdated = Now()
             typPickJob.LastUserID = typConnection.chlHandler.UserID
             typPickJob.WarehouseID = typBatchCard.WarehouseID
-            typPickJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", clsBatchPickJob.eBatchPickJobStatus.Completed)
+            typPickJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Completed)
             typPickJob.PickQty = 0
             typPickJob.OutstandingFlag = 0
             typPickJob.IsReversalFlag = DBConnector.YesNoType.Yes

@@ -3,16 +3,6 @@ Imports DBConnector
 Public Class clsBatchPickJob
     Implements AdvancedTextBox.iGetDetails
 
-    ''' <summary>
-    ''' The NumField1 of a BATCH_PICK_JOB_STATUS parameter row: a job is saved Entered (1) and
-    ''' issued at 2.
-    ''' </summary>
-    Public Enum eBatchPickJobStatus
-        Entered = 1
-        Confirmed = 2
-        Completed = 3
-    End Enum
-
 #Region "CLS_FML_BatchPickJob"
     ''' <summary>
     ''' Fills a job from row lRow of the first table. An empty dataset or an error returns a blank
@@ -255,7 +245,7 @@ Public Class clsBatchPickJob
             typPendingBatchPickJob = typBatchPickJob.Clone(typConnection)
 
             typPendingBatchPickJob._CreateNewJob = False
-            typPendingBatchPickJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Entered)
+            typPendingBatchPickJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.PickGenerated)
 
             ' Lines with nothing pending are only collected here and removed after the loop.
             ' Removing them inside the loop would shift the indexes being walked.
@@ -797,7 +787,7 @@ Public Class clsBatchPickJob
             Next
 
             typFML_BatchPickJob.BatchCardID = typBatchCard.ID
-            typFML_BatchPickJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Entered)
+            typFML_BatchPickJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.PickGenerated)
             typFML_BatchPickJob.PickDate = Today
             typFML_BatchPickJob.EnteredByID = typConnection.chlHandler.UserID
             typFML_BatchPickJob.EnteredDate = Now()
@@ -1023,7 +1013,7 @@ ErrorHandler:
             End If
 
             'Is the status entered?
-            If typBatchPickJob.StatusID <> clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Entered) Then
+            If typBatchPickJob.StatusID <> clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.PickGenerated) Then
                 'Record status is not Entered
                 typConnection.chlHandler.MLMsg_Handler("clsBatchPickJob_2", MsgBoxStyle.Exclamation)
                 Return False
@@ -1097,7 +1087,7 @@ ErrorHandler:
 
             If bResult Then
                 'Update the status of this record
-                strSQL = "UPDATE FML_BatchPickJob SET StatusID = " & clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Entered) & vbNewLine
+                strSQL = "UPDATE FML_BatchPickJob SET StatusID = " & clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.PickGenerated) & vbNewLine
                 strSQL &= " WHERE ID = " & typBatchPickJob.ID & vbNewLine
                 bResult = typConnection.dbcConnector.ExecTransaction(strSQL)
             End If
@@ -1178,7 +1168,7 @@ ErrorHandler:
             End If
 
             'Does the Pick Job Header record status allow saving?
-            If typBatchPickJob.StatusID <> clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Confirmed) Then
+            If typBatchPickJob.StatusID <> clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Issued) Then
                 'Record status is not Confirmed
                 typConnection.chlHandler.MLMsg_Handler("clsBatchPickJob_4", MsgBoxStyle.Exclamation)
                 Return False
@@ -1374,7 +1364,7 @@ ErrorHandler:
             ' Active means a job in Entered status. The first one found is returned through
             ' lPickJobID.
             strSQL = "SELECT TOP 1 ID FROM FML_BatchPickJob WHERE BatchCardID = " & lBatchCardID
-            strSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Entered)
+            strSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.PickGenerated)
 
             dtsPickJob = typConnection.dbcConnector.GetDataSet(strSQL)
 

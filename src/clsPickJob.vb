@@ -407,7 +407,7 @@ Public Class clsPickJob : Implements iGetDetails
 
             ' Only picks still in PickGenerated can be cancelled; issued picks must be reversed
             ' first.
-            If typPickJob.StatusID <> clsPickJobStatusVar.GetValue(ePickJobStatus.PickGenerated, typConnection) Then
+            If typPickJob.StatusID <> clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection) Then
                 _chlHandler.MLMsg_Handler("clsPickJob_2", MsgBoxStyle.Exclamation)
                 Return False
             End If
@@ -473,7 +473,7 @@ Public Class clsPickJob : Implements iGetDetails
             If bResult Then
                 ' Status goes back to PickGenerated, the only status CancelPickJob accepts, so a
                 ' reversed pick can then be cancelled or issued again.
-                sSQL = "UPDATE MFG_PickJob SET StatusID = " & clsPickJobStatusVar.GetValue(ePickJobStatus.PickGenerated, typConnection) & vbCrLf
+                sSQL = "UPDATE MFG_PickJob SET StatusID = " & clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection) & vbCrLf
                 sSQL &= " WHERE ID = " & typPickJob.ID & vbCrLf
                 bResult = _dbcConnector.ExecTransaction(sSQL)
             End If
@@ -544,7 +544,7 @@ Public Class clsPickJob : Implements iGetDetails
             End If
 
             ' Only issued picks can be reversed.
-            If typPickJob.StatusID <> clsPickJobStatusVar.GetValue(ePickJobStatus.Issued, typConnection) Then
+            If typPickJob.StatusID <> clsPickJobStatusVar.GetValue(eBatchPickJobStatus.Issued, typConnection) Then
                 _chlHandler.MLMsg_Handler("clsPickJob_4", MsgBoxStyle.Exclamation)
                 Return False
             End If
@@ -651,7 +651,7 @@ Public Class clsPickJob : Implements iGetDetails
 
             ' TOP 1 is enough because only existence is needed.
             sSQL = "SELECT TOP 1 ID FROM MFG_PickJob WHERE JobID = " & lJobID
-            sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "MFG_PICK_JOB_STATUS", clsMFGPickJobStatus.eMFGPickJobStatus.Active)
+            sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "MFG_PICK_JOB_STATUS", eBatchPickJobStatus.PickGenerated)
             ds = _dbcConnector.GetDataSet(sSQL)
 
             'Return false if no active pick job for the given job id

@@ -129,7 +129,7 @@ Public Class clsPickJobBatchBin
             ' PrevReservedQty is the line's SOHQuantity only once picks are generated, because
             ' only then does WMS_ProdWHBatchBin.ReservedQty already include it. For any other
             ' status it is 0, so nothing is added back.
-            If lStatusID = clsPickJobStatusVar.GetValue(ePickJobStatus.PickGenerated, typConnection) Then
+            If lStatusID = clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection) Then
                 strSQL &= ", [MFG_PickJobBatchBin].[SOHQuantity] AS PrevReservedQty "
             Else
                 ' Cast to match the Decimal type of the other branch, so the column sums the same

@@ -25,7 +25,7 @@ Public Class clsPickJobStatusVar
     ''' Returns the column named by eField from the status row whose NumField1 equals eStatus.
     ''' Returns "" when no row matches.
     ''' </summary>
-    Public Shared Function GetValue(ByVal eStatus As DBStructure.ePickJobStatus, ByVal typConnection As DBStructure.clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = CType(6, ManageParameters.ReturnTypes)) As String
+    Public Shared Function GetValue(ByVal eStatus As DBStructure.eBatchPickJobStatus, ByVal typConnection As DBStructure.clsConnectionVars, Optional ByVal eField As ManageParameters.ReturnTypes = CType(6, ManageParameters.ReturnTypes)) As String
         GetValue = ""
         Try
 
@@ -53,14 +53,14 @@ Public Class clsPickJobStatusVar
     ''' Maps a stored status ID back to the enum. Returns PickGenerated when the ID is not found or
     ''' the view cannot be loaded.
     ''' </summary>
-    Public Shared Function GetEnumValue(ByVal lStatusID As Long, ByVal typConnection As DBStructure.clsConnectionVars) As ePickJobStatus
-        GetEnumValue = ePickJobStatus.PickGenerated
+    Public Shared Function GetEnumValue(ByVal lStatusID As Long, ByVal typConnection As DBStructure.clsConnectionVars) As eBatchPickJobStatus
+        GetEnumValue = eBatchPickJobStatus.PickGenerated
         Try
 
             If _dtvView Is Nothing Then LoadData(typConnection)
 
             If _dtvView Is Nothing Then
-                GetEnumValue = ePickJobStatus.PickGenerated
+                GetEnumValue = eBatchPickJobStatus.PickGenerated
                 Exit Function
             End If
 

@@ -4,4 +4,5 @@ Public Enum eBatchPickJobStatus
     ''' </summary>
     PickGenerated = 1
     Issued = 2
+    Completed = 3
 End Enum
