@@ -618,6 +618,9 @@ Public Enum e_TrackingStatus
     OnManifestReturning = 29
     OnManifestNDel = 30
     OnManifestUTP = 31
+    Tracking = 32
+    AtPickup = 33
+    AtDelivery = 34
 End Enum
 
 Public Enum e_TriggerAction

@@ -389,7 +389,7 @@ Partial Public Class clsTMS_Manifest
 
             'if the manifest has not been set to in transit at least once, then we don't need to trigger the in Transit events
             strSQL = "SELECT TOP 1 ID FROM TMS_ManifestLine WHERE ManifestID = " & lngManifestID
-            strSQL = strSQL & " AND LineStatusID = " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", TMSDBEnums.TrackingStatus.Tracking)
+            strSQL = strSQL & " AND LineStatusID = " & clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Tracking)
             dsTemp = typConnection.dbcConnector.GetDataSet(strSQL)
             ' A result of 0 logs the message and ends as processed with no change. -1 only
             ' reports the error and carries on.
@@ -407,7 +407,7 @@ Partial Public Class clsTMS_Manifest
             End If
             ' Collected before the transaction starts. Only lines at pickup or delivery are
             ' set active later.
-            lngManifestLineIDs = GetManifestLineIDs(lngManifestID, typConnection, New Long() {TMSDBEnums.ManifestLineCurrentStatus.AtPickup, TMSDBEnums.ManifestLineCurrentStatus.AtDelivery})
+            lngManifestLineIDs = GetManifestLineIDs(lngManifestID, typConnection, New Long() {e_TrackingStatus.AtPickup, e_TrackingStatus.AtDelivery})
 
             ' Manifest status, fleet status and line status share one transaction, so a
             ' failure in any step rolls back all three.

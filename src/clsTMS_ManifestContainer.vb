@@ -293,7 +293,7 @@ Public Class clsTMS_ManifestContainer
 
                                 Dim NonDelivStatusID As Long = typConnection.prmParameters.GetParamID("CONSIGN_OPER_STATUS", _
                                                                                               ManageParameters.SearchParam_Types.NumField1, _
-                                                                                              clsTMS_ConsignmentOperationalStatus.eConsignmentOperationalStatus.NonDeliv, _
+                                                                                              eConsignOperStatus.NonDeliv, _
                                                                                               ManageParameters.SearchParam_SortByTypes.ID)
 
 
@@ -377,7 +377,7 @@ Public Class clsTMS_ManifestContainer
             Dim typConsignment As cls_TMS_Consignment = clsConsignment.GetConsignment(typContainer.ConsignmentID, typConnection, True)
             Dim NonDelivStatusID As Long = typConnection.prmParameters.GetParamID("CONSIGN_OPER_STATUS", _
                                                                                 ManageParameters.SearchParam_Types.NumField1, _
-                                                                                clsTMS_ConsignmentOperationalStatus.eConsignmentOperationalStatus.NonDeliv, _
+                                                                                eConsignOperStatus.NonDeliv, _
                                                                                 ManageParameters.SearchParam_SortByTypes.ID)
 
 

@@ -33,4 +33,5 @@ Public Enum eConsignOperStatus
     Completed = 24
     NoneSet = 25
     InCustomerStore = 26
+    NonDeliv = 27
 End Enum
