@@ -209,7 +209,7 @@ Public Class clsSyncConfig
             ' Get Class Property Fields
             Dim Class_Properties = Class_Type.GetProperties()
             For Each PropertyInfo In Class_Properties
-                Dim ClassSyncConfigField = DirectCast(PropertyInfo.GetCustomAttributes(True).Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
+                Dim ClassSyncConfigField = DirectCast(PropertyInfo.GetCustomAttributes().Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
                 If ClassSyncConfigField IsNot Nothing Then
                     Dim neClassSyncConfigField As New icsSync.cls_Sync.ClassField
                     neClassSyncConfigField.Name = PropertyInfo.Name
@@ -231,7 +231,7 @@ Public Class clsSyncConfig
             ' Get Class Variable Fields
             Dim Class_Variables = Class_Type.GetFields()
             For Each FieldInfo In Class_Variables
-                Dim ClassSyncConfigField = DirectCast(FieldInfo.GetCustomAttributes(True).Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
+                Dim ClassSyncConfigField = DirectCast(FieldInfo.GetCustomAttributes().Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
                 If ClassSyncConfigField IsNot Nothing Then
                     Dim neClassSyncConfigField As New icsSync.cls_Sync.ClassField
                     neClassSyncConfigField.Name = FieldInfo.Name
