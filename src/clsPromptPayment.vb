@@ -654,7 +654,7 @@ Public Class clsPromptPayment
                 Select Case eSearch
                     Case eSearchField.Code
                         sSQL &= " [PaymentNo] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
-                    Case eSearchField.Description, eSearchField.Description
+                    Case eSearchField.Description
                         ' Name and description searches use the condition ID = -1 instead of
                         ' matching any text.
                         sSQL &= " ID = -1 "
