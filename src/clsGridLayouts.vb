@@ -13,10 +13,10 @@ Partial Public Class clsGridLayouts
         Dim rwRow As DataRow
         Dim lngID As Long
         Try
-            lngID = GetID("GridLayouts")
-            strSQL = ("INSERT INTO [GridLayouts] ([ID],[UniqueViewName]) VALUES " _
-            & "( " & lngID & ",'NewRecord' )")
+            strSQL = ("INSERT INTO [GridLayouts] ([UniqueViewName]) VALUES " _
+            & "( 'NewRecord' )")
             If ExecSQL(strSQL) Then
+                lngID = _typConnection.dbcConnector.Identity
                 strSQL = "SELECT * FROM [GridLayouts] WHERE ID = " & lngID
                 dtTable = GetDataTable(strSQL)
                 rwRow = dtTable.Rows(0)
@@ -76,13 +76,6 @@ Partial Public Class clsGridLayouts
         _typConnection = typConnection
         _gchlHandler = chlHandler
     End Sub
-
-    ' The next free ID of the table: one more than its highest ID, 1 for an empty table.
-    Private Function GetID(ByVal sTableName As String) As Long
-        Dim dtTable As DataTable = GetDataTable("SELECT ISNULL(MAX([ID]), 0) + 1 AS NextID FROM [" & sTableName & "]")
-        If dtTable Is Nothing OrElse dtTable.Rows.Count = 0 Then Return 0
-        Return CLng(dtTable.Rows(0).Item("NextID"))
-    End Function
 
     Private Function ExecSQL(ByVal sSQL As String) As Boolean
         ExecSQL = _typConnection.dbcConnector.ExecSQL(sSQL)
