@@ -72,7 +72,7 @@ Public Class cls_DataMapV2
 
         If SourceDataset Is Nothing OrElse newDataset Is Nothing Then Exit Sub
 
-        BuildLines()
+        If Not BuildLines() Then Exit Sub
 
         For Each tbl As DataTable In SourceDataset.Tables
             If tbl.ParentRelations.Count = 0 Then
@@ -89,7 +89,7 @@ Public Class cls_DataMapV2
     ''' of the same line), checks each destination, and decides which source table feeds each
     ''' destination table.
     ''' </summary>
-    Private Sub BuildLines()
+    Private Function BuildLines() As Boolean
 
         Dim current As MapLine = Nothing
 
@@ -104,7 +104,10 @@ Public Class cls_DataMapV2
 
             current = Nothing
             Dim sError As String = _DataMap.FindDestinationTableAndColumn(fld, _Destination)
-            If sError <> "" Then Throw New Exception("cls_DataMapV2 " & fld.MapInstruction & ": " & sError)
+            If sError <> "" Then
+                _Connection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, New Exception("cls_DataMapV2 " & fld.MapInstruction & ": " & sError), MsgBoxStyle.Critical)
+                Return False
+            End If
 
             Dim sColumn As String = fld.DestinationFieldName.Substring(fld.DestinationFieldName.LastIndexOf(cls_DataMap._Sep) + 1).Trim
             If fld.DestinationTable = "" OrElse Not _Destination.Tables.Contains(fld.DestinationTable) OrElse
@@ -148,8 +151,9 @@ Public Class cls_DataMapV2
 
         ' Parent destination tables are filled before their children.
         _DestinationOrder = _Destination.Tables.Cast(Of DataTable).OrderBy(Function(t) SourceDepth(t)).ToList
+        Return True
 
-    End Sub
+    End Function
 
     ''' <summary>Number of parent tables above a table (through its first parent relation).</summary>
     Private Shared Function SourceDepth(tbl As DataTable) As Integer
@@ -288,7 +292,7 @@ Public Class cls_DataMapV2
                 row(col) = sValue
             End If
         Catch ex As Exception
-            Throw New Exception("cls_DataMapV2 " & line.Head.MapInstruction & ": value '" & sValue & "' for " & col.Table.TableName & cls_DataMap._Sep & col.ColumnName & ". " & ex.Message)
+            _Connection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, New Exception("cls_DataMapV2 " & line.Head.MapInstruction & ": value '" & sValue & "' for " & col.Table.TableName & cls_DataMap._Sep & col.ColumnName & ". " & ex.Message, ex), MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -296,8 +300,9 @@ Public Class cls_DataMapV2
         Try
             Return Evaluate(line.Expression, line)
         Catch ex As Exception
-            Throw New Exception("cls_DataMapV2 " & line.Head.MapInstruction & ": " & ex.Message)
+            _Connection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, New Exception("cls_DataMapV2 " & line.Head.MapInstruction & ": " & ex.Message, ex), MsgBoxStyle.Critical)
         End Try
+        Return ""
     End Function
 
     ''' <summary>
@@ -440,7 +445,8 @@ Public Class cls_DataMapV2
                 Return iCount.ToString
 
             Case Else
-                Throw New Exception("Unknown keyword " & sKeyword)
+                _Connection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, New Exception("Unknown keyword " & sKeyword), MsgBoxStyle.Critical)
+                Return ""
 
         End Select
 

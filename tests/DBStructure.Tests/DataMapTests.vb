@@ -125,8 +125,10 @@ Public Class DataMapTests
     <Fact>
     Public Sub AMappingToAColumnTheSchemaLacksStopsTheMap()
         Dim typConnection = TestDatabase.Connect()
-        Dim ex = Assert.Throws(Of Exception)(Sub() Call New cls_DataMap().MapFromDatasetToDataset(Definition("Order.OrderNo = Hdr.Ref" & vbCrLf & "Order.Missing = Hdr.Ref"), NestedSource(), typConnection))
-        Assert.Contains("Missing not found in table Order", ex.Message)
+        Dim dsOut = New cls_DataMap().MapFromDatasetToDataset(Definition("Order.OrderNo = Hdr.Ref" & vbCrLf & "Order.Missing = Hdr.Ref"), NestedSource(), typConnection)
+
+        Assert.Equal(0, dsOut.Tables("Order").Rows.Count)
+        Assert.Contains("Missing not found in table Order", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
