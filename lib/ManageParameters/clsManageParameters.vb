@@ -26,29 +26,35 @@ Public Class clsManageParameters
 
     ''' <summary>Every PARAM row, Code and Description translated for the current language.</summary>
     Private Function LoadParams() As DataTable
-        Dim db = CentralHandler.DatabaseObject
-        Dim tbl As DataTable = db.GetDataTable("SELECT * FROM [Param]")
-        If tbl Is Nothing Then Throw New ApplicationException("PARAM could not be read: " & ErrorText(db))
-        ' The base rows hold the default language; PARAM_ML is read only for another language.
-        Dim lng As CentralHandlerLibrary.clsLanguage = CentralHandler.Language
-        Dim lLanguageID As Long = If(lng Is Nothing, 0, lng.CurrentLanguageID)
-        If lng IsNot Nothing AndAlso lLanguageID <> lng.DefaultLanguageID Then
-            Dim tblML As DataTable = db.GetDataTable("SELECT [ParamID], [LanguageID], [Code], [Description] FROM [Param_ML]")
-            If tblML Is Nothing Then Throw New ApplicationException("PARAM_ML could not be read: " & ErrorText(db))
-            Dim dicRows As New Dictionary(Of Long, DataRow)
-            For Each r As DataRow In tbl.Rows
-                dicRows(CLng(r("ID"))) = r
-            Next
-            For Each ml As DataRow In tblML.Rows
-                If IsDBNull(ml("LanguageID")) OrElse CLng(ml("LanguageID")) <> lLanguageID Then Continue For
-                Dim r As DataRow = Nothing
-                If Not dicRows.TryGetValue(CLng(ml("ParamID")), r) Then Continue For
-                If Not IsDBNull(ml("Code")) AndAlso CStr(ml("Code")) <> "" Then r("Code") = ml("Code")
-                If Not IsDBNull(ml("Description")) AndAlso CStr(ml("Description")) <> "" Then r("Description") = ml("Description")
-            Next
-            tbl.AcceptChanges()
+        Dim dbcDatabase = CentralHandler.DatabaseObject
+        Dim dtbParams As DataTable = dbcDatabase.GetDataTable("SELECT * FROM [Param]")
+        If dtbParams Is Nothing Then
+            Report("LoadParams", "PARAM could not be read: " & ErrorText(dbcDatabase))
+            Return Nothing
         End If
-        Return tbl
+        ' The base rows hold the default language; PARAM_ML is read only for another language.
+        Dim typLanguage As CentralHandlerLibrary.clsLanguage = CentralHandler.Language
+        Dim lLanguageID As Long = If(typLanguage Is Nothing, 0, typLanguage.CurrentLanguageID)
+        If typLanguage IsNot Nothing AndAlso lLanguageID <> typLanguage.DefaultLanguageID Then
+            Dim dtbParamsML As DataTable = dbcDatabase.GetDataTable("SELECT [ParamID], [LanguageID], [Code], [Description] FROM [Param_ML]")
+            If dtbParamsML Is Nothing Then
+                Report("LoadParams", "PARAM_ML could not be read: " & ErrorText(dbcDatabase))
+                Return Nothing
+            End If
+            Dim dicRows As New Dictionary(Of Long, DataRow)
+            For Each rowParam As DataRow In dtbParams.Rows
+                dicRows(CLng(rowParam("ID"))) = rowParam
+            Next
+            For Each rowML As DataRow In dtbParamsML.Rows
+                If IsDBNull(rowML("LanguageID")) OrElse CLng(rowML("LanguageID")) <> lLanguageID Then Continue For
+                Dim rowParam As DataRow = Nothing
+                If Not dicRows.TryGetValue(CLng(rowML("ParamID")), rowParam) Then Continue For
+                If Not IsDBNull(rowML("Code")) AndAlso CStr(rowML("Code")) <> "" Then rowParam("Code") = rowML("Code")
+                If Not IsDBNull(rowML("Description")) AndAlso CStr(rowML("Description")) <> "" Then rowParam("Description") = rowML("Description")
+            Next
+            dtbParams.AcceptChanges()
+        End If
+        Return dtbParams
     End Function
 
     Private Shared Function ErrorText(ByVal db As Object) As String
@@ -64,10 +70,15 @@ Public Class clsManageParameters
 
     ''' <summary>
     ''' A RowFilter clause comparing sColumn with vValue: as text for a text column, otherwise as a
-    ''' number. Nothing when the value can't be a number of a numeric column (so nothing matches).
+    ''' number. Nothing when the value can't be a number of a numeric column (so nothing matches),
+    ''' when PARAM could not be read, and when it has no such column (reported).
     ''' </summary>
-    Private Shared Function Condition(ByVal tbl As DataTable, ByVal sColumn As String, ByVal vValue As Object) As String
-        If Not tbl.Columns.Contains(sColumn) Then Throw New ArgumentException("PARAM has no column " & sColumn)
+    Private Function Condition(ByVal tbl As DataTable, ByVal sColumn As String, ByVal vValue As Object) As String
+        If tbl Is Nothing Then Return Nothing
+        If Not tbl.Columns.Contains(sColumn) Then
+            Report("Condition", "PARAM has no column " & sColumn)
+            Return Nothing
+        End If
         Dim sValue As String = If(vValue Is Nothing OrElse IsDBNull(vValue), "", CStr(vValue))
         If tbl.Columns(sColumn).DataType Is GetType(String) Then Return "[" & sColumn & "] = " & Quote(sValue)
         If Not IsNumeric(sValue) Then Return Nothing
@@ -77,6 +88,7 @@ Public Class clsManageParameters
     ''' <summary>The rows of list sParamName matching sCondition (a RowFilter, "" for all).</summary>
     Private Function ListView(ByVal sParamName As String, ByVal bActiveOnly As Boolean, ByVal sCondition As String, ByVal sSort As String) As DataView
         Dim tbl As DataTable = LoadParams()
+        If tbl Is Nothing Then Return Nothing
         Dim sFilter As String = "[Param] = " & Quote(If(sParamName, ""))
         If bActiveOnly Then sFilter &= " AND [Active] = 1"
         If sCondition <> "" Then sFilter &= " AND (" & sCondition & ")"
@@ -89,10 +101,15 @@ Public Class clsManageParameters
         CentralHandler.Err_Handler("clsManageParameters." & sMethod, ex, MsgBoxStyle.Critical)
     End Sub
 
+    Private Sub Report(ByVal sMethod As String, ByVal sMessage As String)
+        CentralHandler.Err_Handler("clsManageParameters." & sMethod, sMessage, MsgBoxStyle.Critical)
+    End Sub
+
     ''' <summary>The rows of one list, as a view of a table of their own; sorted by Code when asked.</summary>
     Public Function GetParamDataView(ByVal sParamName As String, Optional ByVal bActiveOnly As Boolean = True, Optional ByVal bIncludeSorting As Boolean = False) As DataView
         Try
-            Return GetParamDataset(sParamName, bActiveOnly, bIncludeSorting).Tables(0).DefaultView
+            Dim dtsParams As DataSet = GetParamDataset(sParamName, bActiveOnly, bIncludeSorting)
+            If dtsParams IsNot Nothing Then Return dtsParams.Tables(0).DefaultView
         Catch ex As Exception
             Report("GetParamDataView", ex)
         End Try
@@ -106,6 +123,7 @@ Public Class clsManageParameters
     Public Function GetParamDataset(ByVal sParamName As String, Optional ByVal bActiveOnly As Boolean = True, Optional ByVal bIncludeSorting As Boolean = False, Optional ByVal sCondition As String = "") As DataSet
         Try
             Dim dv As DataView = ListView(sParamName, bActiveOnly, If(sCondition, "").Trim(), If(bIncludeSorting, "Code", "ID"))
+            If dv Is Nothing Then Return Nothing
             Dim ds As New DataSet
             ds.Tables.Add(dv.ToTable("Table"))
             Return ds
@@ -167,12 +185,19 @@ Public Class clsManageParameters
     Public Sub GetNonParamDetails(ByVal lReferenceTableID As Long, ByVal ctlText As Object)
         Try
             Dim tbl As DataTable = LoadParams()
+            If tbl Is Nothing Then Exit Sub
             Dim rows As DataRow() = tbl.Select("[ID] = " & lReferenceTableID)
-            If rows.Length = 0 Then Throw New ArgumentException("No PARAM row " & lReferenceTableID & " names a reference table")
+            If rows.Length = 0 Then
+                Report("GetNonParamDetails", "No PARAM row " & lReferenceTableID & " names a reference table")
+                Exit Sub
+            End If
             Dim sTable As String = rows(0)("Description").ToString(), sColumn As String = rows(0)("TextField2").ToString()
             Dim db = CentralHandler.DatabaseObject
             Dim tblRef As DataTable = db.GetDataTable("SELECT [ID], [" & sColumn.Replace("]", "]]") & "] FROM [" & sTable.Replace("]", "]]") & "]")
-            If tblRef Is Nothing Then Throw New ApplicationException(sTable & " could not be read: " & ErrorText(db))
+            If tblRef Is Nothing Then
+                Report("GetNonParamDetails", sTable & " could not be read: " & ErrorText(db))
+                Exit Sub
+            End If
             Dim found As DataRow() = tblRef.Select("[ID] = " & CLng(ctlText.ID))
             ctlText.Text = If(found.Length = 0, "", found(0)(1).ToString())
         Catch ex As Exception
@@ -288,6 +313,7 @@ Public Class clsManageParameters
         lID = 0
         Try
             Dim dv As DataView = ListView(sParamName, True, "", "Code")
+            If dv Is Nothing Then Return Nothing
             Dim s As String = If(sSearch, "").Trim()
             Using frm As New Windows.Forms.Form, lst As New Windows.Forms.ListBox
                 frm.Text = sParamName
@@ -344,7 +370,10 @@ Public Class clsManageParameters
     Private Function CountFields(ByVal sMethod As String, ByVal sPrefix As String) As Integer
         Try
             Dim tbl As DataTable = CentralHandler.DatabaseObject.GetDataTable("SELECT * FROM [Param] WHERE 1 = 0")
-            If tbl Is Nothing Then Throw New ApplicationException("PARAM could not be read: " & ErrorText(CentralHandler.DatabaseObject))
+            If tbl Is Nothing Then
+                Report(sMethod, "PARAM could not be read: " & ErrorText(CentralHandler.DatabaseObject))
+                Return 0
+            End If
             Dim n As Integer = 0
             While tbl.Columns.Contains(sPrefix & (n + 1))
                 n += 1

@@ -9,8 +9,8 @@ Public Class clsParam
         Try
             Dim tbl As DataTable = chlHandler.DatabaseObject.GetDataTable("SELECT * FROM [Param] " & sWhereClause & " ORDER BY [Param].[ID]")
             If tbl Is Nothing Then
-                Dim ex As Exception = chlHandler.DatabaseObject.GetErrorException()
-                Throw New ApplicationException("PARAM could not be read: " & If(ex Is Nothing, "no rows returned", ex.Message))
+                chlHandler.Err_Handler("clsParam.GetParam", chlHandler.DatabaseObject.GetErrorException(), MsgBoxStyle.Critical)
+                Return New cls_Param
             End If
             If tbl.Rows.Count = 0 Then Return New cls_Param
             Dim ds As New DataSet

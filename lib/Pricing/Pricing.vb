@@ -235,16 +235,15 @@ Public Class clsPricingCode
 
     ''' <summary>
     ''' The first PARAM row (lowest ID) that sWhereClause (" WHERE ...") selects; an empty cls_Param
-    ''' (ID 0) when none. A failure of the database throws.
+    ''' (ID 0) when none or when the database fails, which goes to the handler.
     ''' </summary>
     Friend Shared Function ReadParam(ByVal sWhereClause As String, ByVal chlHandler As Handler) As cls_Param
         Dim dbc As iDatabaseInterface = chlHandler.DatabaseObject
         Dim dtsData As DataSet = dbc.GetDataSet("SELECT * FROM [Param] " & sWhereClause & " ORDER BY [ID]")
         Select Case dbc.DatasetIsEmpty(dtsData)
             Case TrueFalseErrorType.Error
-                Dim ex As Exception = dbc.GetErrorException
+                chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, dbc.GetErrorException, MsgBoxStyle.Critical)
                 dbc.ClearErrorException()
-                Throw New ApplicationException("PARAM could not be read: " & If(ex Is Nothing, "", ex.Message), ex)
             Case TrueFalseErrorType.False
                 Return New clsManageParameters With {.CentralHandler = chlHandler}.PopulateParam(dtsData, 0)
         End Select
