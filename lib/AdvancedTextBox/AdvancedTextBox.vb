@@ -153,17 +153,17 @@ Public Class AdvancedTextBox
     ''' </summary>
     Private Function Browse(sText As String, bAlwaysBrowse As Boolean) As Long
         If MenuName = "" OrElse CentralHandler Is Nothing OrElse CentralHandler.ApplicationObject Is Nothing Then Return 0
-        Dim frm As Object = CentralHandler.ApplicationObject.GetMenuForm(MenuName, False)
-        If frm Is Nothing Then Return 0
-        Dim vars As Object = frm.dgListing.SQLVariables
-        For Each kv In _conditions
-            vars(kv.Key) = Convert.ToString(kv.Value)
+        Dim frmListing As Object = CentralHandler.ApplicationObject.GetMenuForm(MenuName, False)
+        If frmListing Is Nothing Then Return 0
+        Dim objVariables As Object = frmListing.dgListing.SQLVariables
+        For Each kvpCondition In _conditions
+            objVariables(kvpCondition.Key) = Convert.ToString(kvpCondition.Value)
         Next
-        frm.SearchText = sText
-        frm.ExactMatch = AlwaysExactMatch AndAlso Not bAlwaysBrowse
-        frm.ListData()
-        If frm.ID < 1 Then frm.ShowDialog(FindForm())
-        Return CLng(frm.ID)
+        frmListing.SearchText = sText
+        frmListing.ExactMatch = AlwaysExactMatch AndAlso Not bAlwaysBrowse
+        frmListing.ListData()
+        If frmListing.ID < 1 Then frmListing.ShowDialog(FindForm())
+        Return CLng(frmListing.ID)
     End Function
 
     ''' <summary>True when the box is empty with no record, or shows exactly the record it holds.</summary>

@@ -23,7 +23,7 @@ Friend Class GridDefinition
 
     ''' <summary>Reads the definition; Nothing after reporting the error when the database fails.</summary>
     Public Shared Function Load(sName As String, dbcConnector As DBConnector.iDatabaseInterface, chlHandler As CentralHandlerLibrary.Handler) As GridDefinition
-        Dim def As New GridDefinition With {.Name = sName}
+        Dim typDefinition As New GridDefinition With {.Name = sName}
         Dim dtsSQL = dbcConnector.GetDataSet("SELECT [SQL_Statement], [Order_By] FROM [SQL_Statements] WHERE [Name] = " & dbcConnector.Str2SQL(sName))
         Dim dtsCols = If(dtsSQL Is Nothing, Nothing, dbcConnector.GetDataSet("SELECT * FROM [GridInfo] WHERE [Name] = " & dbcConnector.Str2SQL(sName) & " ORDER BY [Position]"))
         If dtsCols Is Nothing Then
@@ -31,27 +31,27 @@ Friend Class GridDefinition
             Return Nothing
         End If
         If dtsSQL.Tables.Count > 0 AndAlso dtsSQL.Tables(0).Rows.Count > 0 Then
-            def.SQL = dtsSQL.Tables(0).Rows(0)("SQL_Statement").ToString
-            def.OrderBy = dtsSQL.Tables(0).Rows(0)("Order_By").ToString.Trim
+            typDefinition.SQL = dtsSQL.Tables(0).Rows(0)("SQL_Statement").ToString
+            typDefinition.OrderBy = dtsSQL.Tables(0).Rows(0)("Order_By").ToString.Trim
         End If
-        Dim cols As New List(Of GridColumnInfo)
+        Dim lstColumns As New List(Of GridColumnInfo)
         If dtsCols.Tables.Count > 0 Then
-            Dim tbl = dtsCols.Tables(0)
-            For Each row As DataRow In tbl.Rows
-                cols.Add(New GridColumnInfo With {
-                    .DBFieldName = row("DBFieldName").ToString,
-                    .HeaderText = row("HeaderText").ToString,
-                    .Format = Field(row, "Format", ""),
-                    .Position = CInt(Field(row, "Position", 0)),
-                    .ColWidth = CInt(Field(row, "ColWidth", 0)),
-                    .Alignment = CType(CInt(Field(row, "Alignment", 0)), HorizontalAlignment),
-                    .IsWideColumn = CInt(Field(row, "IsWideColumn", 0)) <> 0,
-                    .IsReadOnly = CInt(Field(row, "ReadonlyFlag", 0)) <> 0,
-                    .IsDefaultSearch = CInt(Field(row, "Search_IsDefault", 0)) <> 0})
+            Dim dtbColumns = dtsCols.Tables(0)
+            For Each rowColumn As DataRow In dtbColumns.Rows
+                lstColumns.Add(New GridColumnInfo With {
+                    .DBFieldName = rowColumn("DBFieldName").ToString,
+                    .HeaderText = rowColumn("HeaderText").ToString,
+                    .Format = Field(rowColumn, "Format", ""),
+                    .Position = CInt(Field(rowColumn, "Position", 0)),
+                    .ColWidth = CInt(Field(rowColumn, "ColWidth", 0)),
+                    .Alignment = CType(CInt(Field(rowColumn, "Alignment", 0)), HorizontalAlignment),
+                    .IsWideColumn = CInt(Field(rowColumn, "IsWideColumn", 0)) <> 0,
+                    .IsReadOnly = CInt(Field(rowColumn, "ReadonlyFlag", 0)) <> 0,
+                    .IsDefaultSearch = CInt(Field(rowColumn, "Search_IsDefault", 0)) <> 0})
             Next
         End If
-        def.Columns = cols.ToArray
-        Return def
+        typDefinition.Columns = lstColumns.ToArray
+        Return typDefinition
     End Function
 
     Private Shared Function Field(row As DataRow, sColumn As String, oDefault As Object) As Object
@@ -62,8 +62,8 @@ Friend Class GridDefinition
     ''' <summary>The query with each variable's placeholder replaced and the ORDER BY added.</summary>
     Public Function BuildSQL(vars As Dictionary(Of String, String), Optional sWhere As String = "") As String
         Dim sSQL = SQL
-        For Each kv In vars
-            sSQL = Microsoft.VisualBasic.Strings.Replace(sSQL, kv.Key, kv.Value, Compare:=CompareMethod.Text)
+        For Each kvpVariable In vars
+            sSQL = Microsoft.VisualBasic.Strings.Replace(sSQL, kvpVariable.Key, kvpVariable.Value, Compare:=CompareMethod.Text)
         Next
         If sWhere.Trim <> "" Then sSQL = "SELECT * FROM (" & sSQL & ") AS [" & Name & "] WHERE " & sWhere
         If OrderBy <> "" Then
@@ -78,13 +78,13 @@ Friend Class GridDefinition
             chlHandler?.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, "Grid " & Name & " has no SQL statement.", MsgBoxStyle.Critical)
             Return Nothing
         End If
-        Dim dts = dbcConnector.GetDataSet(BuildSQL(vars, sWhere))
-        If dts Is Nothing OrElse dts.Tables.Count = 0 Then
+        Dim dtsData = dbcConnector.GetDataSet(BuildSQL(vars, sWhere))
+        If dtsData Is Nothing OrElse dtsData.Tables.Count = 0 Then
             chlHandler?.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Return Nothing
         End If
-        dts.Tables(0).TableName = Name
-        Return dts.Tables(0).DefaultView
+        dtsData.Tables(0).TableName = Name
+        Return dtsData.Tables(0).DefaultView
     End Function
 End Class
 
@@ -94,17 +94,17 @@ Friend Class GridMenu
 
     Public ReadOnly Property Names As List(Of String)
         Get
-            Dim lst As New List(Of String)
-            For Each itm As ToolStripItem In Menu.Items
-                If itm.Name <> "" Then lst.Add(itm.Name)
+            Dim lstNames As New List(Of String)
+            For Each tsiItem As ToolStripItem In Menu.Items
+                If tsiItem.Name <> "" Then lstNames.Add(tsiItem.Name)
             Next
-            Return lst
+            Return lstNames
         End Get
     End Property
 
     Public Sub SetVisible(sName As String, bVisible As Boolean)
-        For Each itm As ToolStripItem In Menu.Items
-            If String.Equals(itm.Name, sName, StringComparison.OrdinalIgnoreCase) Then itm.Visible = bVisible
+        For Each tsiItem As ToolStripItem In Menu.Items
+            If String.Equals(tsiItem.Name, sName, StringComparison.OrdinalIgnoreCase) Then tsiItem.Visible = bVisible
         Next
     End Sub
 End Class
