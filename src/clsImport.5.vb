@@ -456,7 +456,7 @@ Partial Public Class clsImport
                 _typTemplateName._TypeDesc = prmDestination.Description
                 ' The destination's enum value is in the column CreateTemplateFromPricingCode finds
                 ' the row by; -9999 means the row is missing.
-                Dim iDestination As Integer = clsParamVar.GetEnum(_typConnection, "IMPORT_GENERAL_DESTINATION_TYPE", lDestinationTypeID, CType(24, ReturnTypes))
+                Dim iDestination As Integer = clsParamVar.GetEnum(_typConnection, "IMPORT_GENERAL_DESTINATION_TYPE", lDestinationTypeID, ReturnTypes.NumField9)
                 If iDestination <> -9999 Then _typTemplateName.Type = CType(iDestination, enumImportGenDestinationType)
             End If
 
