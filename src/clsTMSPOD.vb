@@ -124,11 +124,9 @@ Public Class clsTMSPOD
                 Dim typEmail As cls_Email = clsEmail.GetDefaultEmail(ReferenceType.DEPOT, typConsignment.PickupDepotID, typConnection)
                 If typEmail Is Nothing OrElse typEmail.EmailAddress = "" Then Continue For
 
-                Dim sSubject As String = "Pickup rejected: consignment " & typConsignment.Consignment_Number
-                Dim sBody As String = "The pickup of consignment " & typConsignment.Consignment_Number & " was rejected by the driver." & "<br>"
-                sBody &= "Reason: " & clsParamVar.GetValue(typConnection, clsParamVar.GetParamName(typConnection, typPOP.ReasonID), ManageParameters.ReturnTypes.ID, typPOP.ReasonID, ManageParameters.ReturnTypes.Description) & "<br>"
-                If typPOP.ReasonNote <> "" Then sBody &= "Note: " & typPOP.ReasonNote & "<br>"
-                sBody &= "Time: " & Format(typPOP.DateTime, "dd/MM/yyyy HH:mm")
+                Dim sReason As String = clsParamVar.GetValue(typConnection, clsParamVar.GetParamName(typConnection, typPOP.ReasonID), ManageParameters.ReturnTypes.ID, typPOP.ReasonID, ManageParameters.ReturnTypes.Description)
+                Dim sSubject As String = typConnection.chlHandler.GetMLMessage("DepotRejectPickupAlertSubject", typConsignment.Consignment_Number)
+                Dim sBody As String = typConnection.chlHandler.GetMLMessage("DepotRejectPickupAlertMessage", typConsignment.Consignment_Number, sReason, typPOP.ReasonNote, Format(typPOP.DateTime, "dd/MM/yyyy HH:mm"))
                 objMail.SendMail(sSubject, sBody, sProfileName, typEmail.EmailAddress, "", "", True, Nothing)
             Next
         Catch ex As Exception
