@@ -7,9 +7,6 @@ Imports System.IO
 ''' </summary>
 Public Class CommonFunctions
 
-    ''' <summary>The key that opens a browse list from a field.</summary>
-    Public Const BrowseKey As Keys = Keys.F2
-
     ''' <summary>Rounds half away from zero: RoundNumber(2.345, 2) gives 2.35, -2.345 gives -2.35.</summary>
     Public Function RoundNumber(ByVal decValue As Decimal, Optional ByVal iDigits As Integer = 2) As Decimal
         If iDigits < 0 Then Return decValue
@@ -138,7 +135,7 @@ Public Class CommonFunctions
     End Sub
 
     Public Function IsBrowseKeyPressed(ByVal e As KeyEventArgs) As Boolean
-        Return e IsNot Nothing AndAlso e.KeyCode = BrowseKey AndAlso Not e.Control AndAlso Not e.Alt
+        Return e IsNot Nothing AndAlso e.KeyCode = Keys.F2 AndAlso Not e.Control AndAlso Not e.Alt
     End Function
 
     ''' <summary>

@@ -119,16 +119,10 @@ End Class
 
 ''' <summary>
 ''' A tick box in the header of a view's Boolean column, for ticking or clearing the column in every
-''' row. The stand-in grid paints no headers, so here it only records its view, column and ticked value.
+''' row. The stand-in grid paints no headers, so here it keeps nothing.
 ''' </summary>
 Public Class clsCheckBoxInHeader
-    Public ReadOnly Property View As Views.Grid.GridView
-    Public ReadOnly Property FieldName As String
-    Public ReadOnly Property CheckedValue As Object
 
     Public Sub New(view As Views.Grid.GridView, sFieldName As String, oCheckedValue As Object)
-        Me.View = view
-        FieldName = sFieldName
-        CheckedValue = oCheckedValue
     End Sub
 End Class

@@ -99,7 +99,6 @@ Public Class clsNewPricingCodeVariables
             .PricingCodeID = prmPricingCode.ID
             .SearchDate = dteDate
             .IsQuantityBreak = If(IsQuantityBreak, 1, 0)
-            .SourceTableType = eSource
             For i As Integer = 1 To 9
                 .SetTableID(i, 0)
             Next
@@ -215,8 +214,6 @@ Public Class cls_PricingSearch
     Public PricingTableID_9 As Long
     Public SearchDate As Date
     Public IsQuantityBreak As Integer
-    ''' <summary>What is being priced (set by AssignToPricingSearch).</summary>
-    Public SourceTableType As enumPricingTableType
     Public FixedValue As Decimal
     Public PricingHeader As New cls_PricingHeader
 

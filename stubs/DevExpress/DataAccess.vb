@@ -54,7 +54,6 @@ Namespace DataAccess.Sql
         ''' <summary>When set, queries are run as given, not checked to be single SELECTs first.</summary>
         Public Shared Property DisableCustomQueryValidation As Boolean
         Public Property Name As String = ""
-        Public Property ConnectionName As String = ""
         Public Property ConnectionParameters As ConnectionParameters.DataConnectionParametersBase
         Public ReadOnly Property Queries As New QueryCollection
         Public ReadOnly Property ConnectionOptions As New ConnectionOptions
@@ -65,7 +64,7 @@ Namespace DataAccess.Sql
         Public Event ConfigureDataConnection As EventHandler(Of ConfigureDataConnectionEventArgs)
 
         Public Sub Fill()
-            Dim e As New ConfigureDataConnectionEventArgs With {.ConnectionName = ConnectionName, .ConnectionParameters = ConnectionParameters}
+            Dim e As New ConfigureDataConnectionEventArgs With {.ConnectionParameters = ConnectionParameters}
             RaiseEvent ConfigureDataConnection(Me, e)
             Dim prm = TryCast(e.ConnectionParameters, Global.DevExpress.DataAccess.ConnectionParameters.MsSqlConnectionParameters)
             If prm Is Nothing Then Throw New InvalidOperationException("The data source '" & Name & "' has no connection parameters.")
@@ -111,7 +110,6 @@ Namespace DataAccess.Sql
 
     Public Class ConfigureDataConnectionEventArgs
         Inherits EventArgs
-        Public Property ConnectionName As String = ""
         Public Property ConnectionParameters As ConnectionParameters.DataConnectionParametersBase
     End Class
 End Namespace

@@ -105,15 +105,6 @@ Namespace XtraEditors
     Public Class DateEdit
         Inherits DateTimePicker
         Public ReadOnly Property Properties As New Repository.RepositoryItemDateEdit
-        Public Property EditValue As Object
-            Get
-                Return Value
-            End Get
-            Set(v As Object)
-                If v Is Nothing OrElse v Is DBNull.Value Then Return
-                Value = CDate(v)
-            End Set
-        End Property
         Public Property DateTime As Date
             Get
                 Return Value
@@ -155,13 +146,5 @@ Namespace XtraEditors
     Public Class ComboBoxEdit
         Inherits ComboBox
         Public ReadOnly Property Properties As New Repository.RepositoryItemComboBox
-        Public Property EditValue As Object
-            Get
-                Return SelectedItem
-            End Get
-            Set(v As Object)
-                SelectedItem = v
-            End Set
-        End Property
     End Class
 End Namespace

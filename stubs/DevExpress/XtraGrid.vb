@@ -142,22 +142,6 @@ Namespace XtraGrid.Views.Base
         Public Function GetRowCellValue(rowHandle As Integer, column As Columns.GridColumn) As Object
             Return GetRowCellValue(rowHandle, column.FieldName)
         End Function
-
-        Public Sub SetRowCellValue(rowHandle As Integer, fieldName As String, value As Object)
-            Dim tbl = DataTable
-            If tbl Is Nothing OrElse rowHandle < 0 OrElse rowHandle >= tbl.DefaultView.Count Then Return
-            tbl.DefaultView(rowHandle)(fieldName) = If(value, DBNull.Value)
-        End Sub
-
-        Public Sub SetRowCellValue(rowHandle As Integer, column As Columns.GridColumn, value As Object)
-            SetRowCellValue(rowHandle, column.FieldName, value)
-        End Sub
-
-        Public Function GetDataRow(rowHandle As Integer) As DataRow
-            Dim tbl = DataTable
-            If tbl Is Nothing OrElse rowHandle < 0 OrElse rowHandle >= tbl.DefaultView.Count Then Return Nothing
-            Return tbl.DefaultView(rowHandle).Row
-        End Function
     End Class
 End Namespace
 

@@ -39,11 +39,9 @@ Namespace XtraReports.UI
 
     ''' <summary>Binds a control's property to a data field (the expression) when the control prints.</summary>
     Public Class ExpressionBinding
-        Public Property EventName As String
         Public Property PropertyName As String
         Public Property Expression As String
         Public Sub New(eventName As String, propertyName As String, expression As String)
-            Me.EventName = eventName
             Me.PropertyName = propertyName
             Me.Expression = expression
         End Sub

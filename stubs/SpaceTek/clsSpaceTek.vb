@@ -19,9 +19,6 @@ Public Class clsSpaceTek
     ''' <summary>Where the stand-in's link points (address:port or serial port); empty when not connected.</summary>
     Public Shared Property ConnectedTo As String = ""
 
-    ''' <summary>The commands sent since the stand-in was loaded, oldest first.</summary>
-    Public Shared ReadOnly SentCommands As New List(Of String)
-
     ''' <summary>Network link: the address is the SpaceTekAddress setting, the port the caller's.</summary>
     Public Shared Function Connect(ByVal sIPAddress As String, ByVal iPort As Integer, ByVal typConnection As Object, ByVal bShowMessage As Boolean) As Boolean
         Dim sAddress As String = ConfigurationManager.AppSettings("SpaceTekAddress")
@@ -56,7 +53,6 @@ Public Class clsSpaceTek
 
     Public Shared Sub SendRemote(ByVal sCommand As String, ByVal typConnection As Object)
         If ConnectedTo = "" Then Return
-        SentCommands.Add(sCommand)
     End Sub
 
     Public Shared Sub Disconnect(ByVal typConnection As Object)
