@@ -95,7 +95,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
                 bResult = True
                 udtBarcodeScanLog = clsBarcodeScanLog.Populate_BarcodeScanLog(dsBarcode, typConnection, iRow)
 
-                bIsSplitTracking = (udtBarcodeScanLog.ScanActionID = clsParamVar.GetID(typConnection, "BARCODE_SCAN_ACTION", e_BarCodeScan.Split_Tracking, ReturnTypes.Value))
+                bIsSplitTracking = (udtBarcodeScanLog.ScanActionID = clsParamVar.GetID(typConnection, "BARCODE_SCAN_ACTION", eBarcodeScanAction.Split_Tracking, ReturnTypes.Value))
                 rowConsignmentLine = GetManifestLineDataRow(udtBarcodeScanLog.Barcode, lManifestID, typConnection)
 
                 If bIsSplitTracking Then

@@ -13,4 +13,5 @@ Public Enum eBarcodeScanAction
     NotPickedUp = 10
     OnBoardForDelivery = 11
     CustDespatch = 12
+    Split_Tracking = 13
 End Enum
