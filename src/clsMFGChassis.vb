@@ -628,7 +628,7 @@ Public Class clsMFGChassis
 
             'Get the status Ids for the chassis.
             If _lStatusID_InStock = -1 Then
-                _lStatusID_InStock = typConnection.prmParameters.GetParamClass("CHASSIS_STATUS", ManageParameters.SearchParam_SortByTypes.Numfield1, ChassisStatus.InStock).ID
+                _lStatusID_InStock = typConnection.prmParameters.GetParamClass("CHASSIS_STATUS", ManageParameters.SearchParam_SortByTypes.Numfield1, eChassisStatus.InStock).ID
                 If _lStatusID_InStock <= 0 Then
                     typConnection.chlHandler.MLMsg_Handler("clsMFGChassis_1", MsgBoxStyle.Exclamation)
                     Return False
@@ -636,7 +636,7 @@ Public Class clsMFGChassis
             End If
 
             If _lStatusID_OnConsignment = -1 Then
-                _lStatusID_OnConsignment = typConnection.prmParameters.GetParamClass("CHASSIS_STATUS", ManageParameters.SearchParam_SortByTypes.Numfield1, ChassisStatus.OnConsignment).ID
+                _lStatusID_OnConsignment = typConnection.prmParameters.GetParamClass("CHASSIS_STATUS", ManageParameters.SearchParam_SortByTypes.Numfield1, eChassisStatus.Consignment).ID
                 If _lStatusID_OnConsignment <= 0 Then
                     typConnection.chlHandler.MLMsg_Handler("clsMFGChassis_1", MsgBoxStyle.Exclamation)
                     Return False
@@ -669,17 +669,17 @@ Public Class clsMFGChassis
                 iLine = eMLConst.Clear
                 ' The status written comes from clsParamVar.GetID, not from the cached fields
                 ' above, which only serve as the existence check.
-                lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", ICS_Enums.ChassisStatus.InStock, ManageParameters.ReturnTypes.Numfield1, False)
+                lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", eChassisStatus.InStock, ManageParameters.ReturnTypes.Numfield1, False)
             Else
                 If bCreateInvoice Then
-                    lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", ICS_Enums.ChassisStatus.Sold, ManageParameters.ReturnTypes.Numfield1, False)
+                    lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", eChassisStatus.Invoice, ManageParameters.ReturnTypes.Numfield1, False)
                 Else
                     ' The order-level FlagField2 set to Yes picks consignment; any other value
                     ' leaves the chassis in stock.
                     If typSalesOrder.FlagField2 = YesNoType.Yes Then
-                        lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", ICS_Enums.ChassisStatus.OnConsignment, ManageParameters.ReturnTypes.Numfield1, False)
+                        lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", eChassisStatus.Consignment, ManageParameters.ReturnTypes.Numfield1, False)
                     Else
-                        lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", ICS_Enums.ChassisStatus.InStock, ManageParameters.ReturnTypes.Numfield1, False)
+                        lStatusID = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", eChassisStatus.InStock, ManageParameters.ReturnTypes.Numfield1, False)
                     End If
 
                 End If

@@ -146,16 +146,6 @@ Public Enum MFG_JOB_STATUS
     UPDATED = 9
 End Enum
 
-''' <summary>
-''' The Numfield1 of a CHASSIS_STATUS parameter row, as in DBStructure's eChassisStatus
-''' (Invoice 2, InStock 3, Consignment 4).
-''' </summary>
-Public Enum ChassisStatus
-    Sold = 2
-    InStock = 3
-    OnConsignment = 4
-End Enum
-
 ''' <summary>A line index that means "no line": the chassis is unlinked from its sales order line.</summary>
 Public Enum eMLConst
     Clear = -1
