@@ -1026,7 +1026,7 @@ Public Class clsSyncConfig
 
             Dim dtsResults As DataSet
 
-            Dim lTransID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Invoice), ReturnTypes.NumField1, False)
+            Dim lTransID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Debtor_Invoice), ReturnTypes.NumField1, False)
             Dim typInvoice As cls_FMS_InvoiceHeader
 
             For Each typSyncResult In lstProcessResults
@@ -1673,9 +1673,9 @@ Public Class clsSyncConfig
                 stbSQL.AppendLine("SELECT FMS_DebtorJournal.* ")
                 stbSQL.AppendLine(", (SELECT TOP 1 ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE ")
                 stbSQL.AppendLine("(FMS_DebtorJournal.InvoiceID > 0 AND DebtorTrans.DocumentReferenceID = FMS_DebtorJournal.InvoiceID AND DebtorTrans.PaymentReferenceID = FMS_DebtorJournal.ID")
-                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Invoice), ReturnTypes.NumField1, False) & ")")
+                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Debtor_Invoice), ReturnTypes.NumField1, False) & ")")
                 stbSQL.AppendLine(" OR (FMS_DebtorJournal.InvoiceID = 0 AND DebtorTrans.DocumentReferenceID = FMS_DebtorJournal.ID ")
-                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Journal), ReturnTypes.NumField1, False) & ")")
+                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Journal), ReturnTypes.NumField1, False) & ")")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine("FROM FMS_DebtorJournal ")
                 stbSQL.AppendLine(" WHERE FMS_DebtorJournal.JournalUpdated = " & DBConnector.YesNoType.Yes)
@@ -1694,7 +1694,7 @@ Public Class clsSyncConfig
 
                         typJournal = clsDebtorJournal.Populate_FMS_DebtorJournal(dtsResults, typConnection, intCount)
 
-                        typJournal.StatusID = clsParamVar.GetID(typConnection, "JOURNAL_STATUS", CLng(enumLANTAVIAJournalStatus.Outstanding), ReturnTypes.NumField1, False)
+                        typJournal.StatusID = clsParamVar.GetID(typConnection, "JOURNAL_STATUS", CLng(eJournalStatus.Entered), ReturnTypes.NumField1, False)
                         If clsSyncPostJournal.UpdateJournal(typJournal.ID, False, typJournal, False) = False Then
                             blnSuccess = False
                         End If

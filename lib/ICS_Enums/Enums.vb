@@ -166,12 +166,6 @@ Public Enum eValAdvText
     EnforceEmptyAndExact = 3
 End Enum
 
-''' <summary>The Numfield1 of a DOCUMENT_REF_TYPE row, as in DBStructure's eDocumentReferenceType.</summary>
-Public Enum enumLANTAVIAInvoiceStatus
-    Invoice = 1
-    Journal = 2
-End Enum
-
 ''' <summary>The Numfield1 of a DEBTOR_TXN_RECORD_TYPE parameter row.</summary>
 Public Enum enumLANTAVIADebTransactionType
     Payment = 1
@@ -190,11 +184,6 @@ End Enum
 ''' <summary>The kind of a menu item, under the library's earlier name.</summary>
 Public Enum enumLANTAVIAMenuItemType
     DataWizard = 1
-End Enum
-
-''' <summary>The Numfield1 of a JOURNAL_STATUS row; 0 is DBStructure's eJournalStatus.Entered.</summary>
-Public Enum enumLANTAVIAJournalStatus
-    Outstanding = 0
 End Enum
 
 ''' <summary>Flag values and document types of the warehouse stock distribution.</summary>
