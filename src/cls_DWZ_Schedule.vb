@@ -63,7 +63,7 @@ Public Class cls_DWZ_Schedule
             sSQL &= " , (CONVERT(varchar, GETDATE(),102) + ' ' + CONVERT(varchar,TaskScheduleDayTime.TimeFrom, 108)) as ShedDateTime "
             sSQL &= " FROM TaskScheduleDayTime" & vbNewLine
             sSQL &= " LEFT JOIN TaskSchedule ON TaskSchedule.ID=TaskScheduleDayTime.TaskScheduleID " & vbNewLine
-            sSQL &= " WHERE TaskSchedule.TaskType in (" & ICS_Enums.EnumTaskScheduleTaskTypes.PrintFrom_DataWizzardReportFormat & ", " & ICS_Enums.EnumTaskScheduleTaskTypes.CreateFromForm_ExportFormat & ")" & vbNewLine
+            sSQL &= " WHERE TaskSchedule.TaskType in (" & eTaskType.DataWizardReport & ", " & eTaskType.DataWizardForm & ")" & vbNewLine
             If lOneTaskNowID = 0 Then
                 ' Leaves out tasks started or completed within the last intMinutesToCover minutes.
                 ' This stops the next poll from picking up a run that is still in progress or just
@@ -127,7 +127,7 @@ Public Class cls_DWZ_Schedule
                 Using copyEmail = New clsEmailLog.DataWizard(_typConnection)
                     'Reports According to type
                     Select Case taskRow("TaskType")
-                        Case ICS_Enums.EnumTaskScheduleTaskTypes.PrintFrom_DataWizzardReportFormat
+                        Case eTaskType.DataWizardReport
                             ' Start sets DateLastRun and clears the completed and skipped times.
                             ' This excludes the task from the next poll while it runs.
                             LogTask("start")
@@ -208,7 +208,7 @@ Public Class cls_DWZ_Schedule
                             LogTask("end")
                         ' Forms are always emailed. No recipient check or file output applies
                         ' here.
-                        Case ICS_Enums.EnumTaskScheduleTaskTypes.CreateFromForm_ExportFormat
+                        Case eTaskType.DataWizardForm
                             LogTask("start")
                             Dim dwzFormLoader As New clsDWZ_Form(_typConnection)
                             Dim dwzForm As cls_DWZ_Form = New cls_DWZ_Form()

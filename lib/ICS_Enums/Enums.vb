@@ -125,12 +125,6 @@ Public Enum enumServiceCodeTypes
     Transport = 1
 End Enum
 
-''' <summary>TaskSchedule.TaskType of the data wizard's tasks (DBStructure's eTaskType 38 and 39).</summary>
-Public Enum EnumTaskScheduleTaskTypes
-    PrintFrom_DataWizzardReportFormat = 38
-    CreateFromForm_ExportFormat = 39
-End Enum
-
 ''' <summary>The Numfield1 of an MFG_JOB_STATUS parameter row, as DBStructure's clsMFGJob reads it: 3 scheduled, 5 in
 ''' production, 6 completed, -1 cancelled.</summary>
 Public Enum MFG_JOB_STATUS
