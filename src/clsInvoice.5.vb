@@ -173,7 +173,7 @@ Partial Public Class clsInvoice
                             ' when the fuel levy is off.
                             _lTransportTypeID = CLng(Val(typConnection.prmParameters.GetParamID(ICS_Enums.enumParameters.SERVICE_CODE_TYPE,
                                                                                    CType(5, ManageParameters.SearchParam_Types),
-                                                                                   CStr(ICS_Enums.enumServiceCodeTypes.Transport),
+                                                                                   CStr(eServiceCodeType.Transport_Services),
                                                                                    CType(6, ManageParameters.SearchParam_SortByTypes))))
                         End If
                         ' This is reset per invoice so that the admin fee result of one invoice

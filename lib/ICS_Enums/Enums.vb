@@ -120,11 +120,6 @@ Public Class enumDefaultValues
     Public Const SERVICE_CHARGES As String = "SERVICE_CHARGES"
 End Class
 
-''' <summary>The Numfield1 of a SERVICE_CODE_TYPE parameter row.</summary>
-Public Enum enumServiceCodeTypes
-    Transport = 1
-End Enum
-
 ''' <summary>The Numfield1 of an MFG_JOB_STATUS parameter row, as DBStructure's clsMFGJob reads it: 3 scheduled, 5 in
 ''' production, 6 completed, -1 cancelled.</summary>
 Public Enum MFG_JOB_STATUS
