@@ -437,7 +437,9 @@ CREATE TABLE [PurchaseCredit] (
     [PickingSlipPrinted] INT NOT NULL DEFAULT 0,
     [DespatchDocketPrinted] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
-    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0
 )
 GO
 -- The parameters every job reads: the Yes/No list (NumField1 holds YesNoType), the client
@@ -1794,7 +1796,27 @@ CREATE TABLE [WMS_SupplierProduct] (
     [Ranking] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
     [MinOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductCode] NVARCHAR(255) NULL,
+    [ProductDescription] NVARCHAR(255) NULL,
+    [LeadTime] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FreightDetails] NVARCHAR(255) NULL,
+    [Comments] NVARCHAR(MAX) NULL,
+    [TariffCode] NVARCHAR(255) NULL,
+    [ImportDutyPct] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PurchaseFreightPct] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ApprovalStatusID] INT NOT NULL DEFAULT 0,
+    [ApprovedDate] DATETIME NULL,
+    [ReviewDate] DATETIME NULL,
+    [ApprovalNotes] NVARCHAR(MAX) NULL,
+    [DelivMo] INT NOT NULL DEFAULT 0,
+    [DelivTu] INT NOT NULL DEFAULT 0,
+    [DelivWe] INT NOT NULL DEFAULT 0,
+    [DelivTh] INT NOT NULL DEFAULT 0,
+    [DelivFr] INT NOT NULL DEFAULT 0,
+    [DelivSa] INT NOT NULL DEFAULT 0,
+    [DelivSu] INT NOT NULL DEFAULT 0,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [POSGroup] (
@@ -1857,7 +1879,8 @@ CREATE TABLE [POSAttribute] (
     [ReferenceID] INT NOT NULL,
     [ReferenceTypeID] INT NOT NULL,
     [AttributeName] NVARCHAR(255) NULL,
-    [AttributeValue] NVARCHAR(4000) NULL
+    [AttributeValue] NVARCHAR(4000) NULL,
+    [LastUpdated] DATETIME NULL
 )
 GO
 CREATE TABLE [POSDataBinding] (
@@ -3093,7 +3116,8 @@ CREATE TABLE [PurchaseOrder] (
     [ExpectedCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [AllowReceiptByCarton] INT NOT NULL DEFAULT 0,
     [TotalCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
-    [ActualReceiptDate] DATETIME NULL
+    [ActualReceiptDate] DATETIME NULL,
+    [AssignedToID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Stock orders (clsStockOrder): stock a principal sends into a warehouse, each order header assigned to
@@ -3507,7 +3531,8 @@ CREATE TABLE [SalesOrderBatchDetail] (
     [PackageID] INT NOT NULL DEFAULT 0,
     [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [PickedFlag] INT NOT NULL DEFAULT 0,
-    [ScannedFlag] INT NOT NULL DEFAULT 0
+    [ScannedFlag] INT NOT NULL DEFAULT 0,
+    [SOHUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
 -- One row per product recently ordered, with the warehouse it was ordered from.
@@ -3887,7 +3912,9 @@ CREATE TABLE [WMS_CustomerProduct] (
     [ProductID] INT NOT NULL DEFAULT 0,
     [ProductCode] NVARCHAR(255) NOT NULL DEFAULT '',
     [ProductDescription] NVARCHAR(255) NOT NULL DEFAULT '',
-    [Active] INT NOT NULL DEFAULT 1
+    [Active] INT NOT NULL DEFAULT 1,
+    [Comments] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL
 )
 GO
 -- Senders and receivers of goods (a line may be for one of them); only what sales order lines read.
@@ -4899,6 +4926,862 @@ GO
 -- (issue 16 writes here)
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
+-- POS: the activity log of the tills (POSActivityID an EnumPOSActivityLog), the screens' controls (click functions,
+-- functions, grids, images, labels, text boxes, tree lists, each on a POSGroup), products and their groups, parked
+-- sales and the terminal groups.
+CREATE TABLE [POSActivityLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [POSActivityID] INT NOT NULL DEFAULT 0,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [ActivityTime] DATETIME NULL,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSClickFunction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [Sequence] INT NOT NULL DEFAULT 0,
+    [ClickFunction] NVARCHAR(255) NULL,
+    [ApplyToObject] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [POSFunction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSGrid] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SQLStatementName] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSImage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSLabel] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSParkedSalesOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [MachineName] NVARCHAR(255) NULL,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ParkedDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [POSProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SQLFilter] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSProductGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSProductID] INT NOT NULL DEFAULT 0,
+    [POSGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [POSTerminalGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [POSTextbox] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSTreeList] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- Postcodes and suburbs, and the pickup/delivery area each suburb falls in (per customer in PostCodeToDeliveryAreaCustomer).
+CREATE TABLE [Postcode] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Postcode] NVARCHAR(255) NULL,
+    [Suburb] NVARCHAR(255) NULL,
+    [State] NVARCHAR(255) NULL,
+    [StateID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CountryID] INT NOT NULL DEFAULT 0,
+    [PostcodeTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PostCodeToDeliveryArea] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Suburb] NVARCHAR(255) NULL,
+    [PostCode] NVARCHAR(255) NULL,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PostCodeToDeliveryAreaCustomer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PostCodeToDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [DateCreated] DATETIME NULL
+)
+GO
+-- Tills, their registrations on a machine, the float counted into a register, and the till's transactions;
+-- vouchers (gift cards) with their transactions; loyalty customers and their cards.
+CREATE TABLE [Till] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [PrinterID] INT NOT NULL DEFAULT 0,
+    [CashDrawerID] INT NOT NULL DEFAULT 0,
+    [CashBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CutPaperID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Created] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PettyCashBankAccountID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TillRegister] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillID] INT NOT NULL DEFAULT 0,
+    [MachineName] NVARCHAR(255) NULL,
+    [RegisterDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TillRegisterFloat] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [PaymentMethodID] INT NOT NULL DEFAULT 0,
+    [DenominationID] INT NOT NULL DEFAULT 0,
+    [IsClosingBalance] INT NOT NULL DEFAULT 0,
+    [Quantity] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [ApprovedBy] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TillTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillID] INT NOT NULL DEFAULT 0,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [TransactionType] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [TenderType] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TxnDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [DepositID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Vouchers] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [VoucherNo] NVARCHAR(255) NULL,
+    [VoucherTypeID] INT NOT NULL DEFAULT 0,
+    [VoucherValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IssueDate] DATETIME NULL,
+    [ExpiryDate] DATETIME NULL,
+    [RemainingValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [VoucherTxn] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [VoucherID] INT NOT NULL DEFAULT 0,
+    [TxnType] INT NOT NULL DEFAULT 0,
+    [TxnTypeID] INT NOT NULL DEFAULT 0,
+    [TxnValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TxnDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [LoyaltyCustomer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [FirstName] NVARCHAR(255) NULL,
+    [Surname] NVARCHAR(255) NULL,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [Points] INT NOT NULL DEFAULT 0,
+    [PreferredStaffID] INT NOT NULL DEFAULT 0,
+    [TaxExempt] INT NOT NULL DEFAULT 0,
+    [Business] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [LoyaltyCustomerCard] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LoyaltyCustomerID] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Sales quotes and sales order templates: the same columns as SalesOrder, SalesOrderLine and SalesOrderExtraCharge
+-- (a quote's SalesOrderID is the order it became).
+CREATE TABLE [SalesOrder_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProspectID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPickupFlag] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [DestinationManAddress] INT NOT NULL DEFAULT 0,
+    [DestinationName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [DestinationContactName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationTelephoneNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [OperationalStatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
+    [AllowPartialBackorders] INT NOT NULL DEFAULT 0,
+    [Operator] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExciseDutyAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [ConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [TaxExemptFlag] INT NOT NULL DEFAULT 0,
+    [TaxExempt] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [IsDirectInvoice] INT NOT NULL DEFAULT 0,
+    [IsCreditNote] INT NOT NULL DEFAULT 0,
+    [CreditStock] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryRequired] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField2] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField3] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrder_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPickupFlag] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [DestinationManAddress] INT NOT NULL DEFAULT 0,
+    [DestinationName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [DestinationContactName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationTelephoneNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [OperationalStatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
+    [AllowPartialBackorders] INT NOT NULL DEFAULT 0,
+    [Operator] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExciseDutyAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [ConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [TaxExemptFlag] INT NOT NULL DEFAULT 0,
+    [TaxExempt] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [IsDirectInvoice] INT NOT NULL DEFAULT 0,
+    [IsCreditNote] INT NOT NULL DEFAULT 0,
+    [CreditStock] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryRequired] INT NOT NULL DEFAULT 0,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField2] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField3] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderLine_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BackOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineCompleted] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalUnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [ExciseID] INT NOT NULL DEFAULT 0,
+    [ExciseUnit] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalLineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Tint] NVARCHAR(255) NOT NULL DEFAULT '',
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [ConsolidPickingSlipID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscPercentage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [CataloguePrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PromotionPriceID] INT NOT NULL DEFAULT 0,
+    [KiloPriced] INT NOT NULL DEFAULT 0,
+    [TotalWeightEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PricingEffectiveID] INT NOT NULL DEFAULT 0,
+    [OnCostFreight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalVolume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceDiscPerc] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SystemPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualCost] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderLine_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BackOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineCompleted] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [ExciseID] INT NOT NULL DEFAULT 0,
+    [ExciseUnit] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Tint] NVARCHAR(255) NOT NULL DEFAULT '',
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [ConsolidPickingSlipID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscPercentage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [CataloguePrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceInclTax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PromotionPriceID] INT NOT NULL DEFAULT 0,
+    [KiloPriced] INT NOT NULL DEFAULT 0,
+    [TotalWeightEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PricingEffectiveID] INT NOT NULL DEFAULT 0,
+    [OnCostFreight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalVolume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualCost] INT NOT NULL DEFAULT 0,
+    [SystemPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PromoDiscValue] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderExtraCharge_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscAmount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderExtraCharge_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OnCostTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ManualOverride] INT NOT NULL DEFAULT 0
+)
+GO
+-- Sales orders: the audit of a line's price, quantity, unit and discount changes, and the bulk pick slips with
+-- their delivery runs.
+CREATE TABLE [SalesOrderLineAudit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderLineID] INT NOT NULL DEFAULT 0,
+    [DateChange] DATETIME NULL,
+    [PreviousPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NewPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PreviousOrdered] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OrderedQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PrevUOMID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [PrevDiscountPrec] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscountPerc] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderBulkSlip] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SlipNumber] NVARCHAR(255) NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [DateWanted] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [PrintNumber] INT NOT NULL DEFAULT 0,
+    [PrintNeededFlag] INT NOT NULL DEFAULT 0,
+    [ManifestCounter] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderBulkSlipDelivRun] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderBulkSlipID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Customer orders: bulk pick slips, the log of changed fields, and the shipment details (packages) of an order
+-- (ReferenceTypeID, ReferenceID) with their labels.
+CREATE TABLE [CustomerOrderBulkSlip] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SlipNumber] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [DateRequired] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [PrintNeededFlag] INT NOT NULL DEFAULT 0,
+    [ManifestCounter] INT NOT NULL DEFAULT 0,
+    [PrintAscendingFlag] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedFlag] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedByUserID] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [CustomerOrderChangeLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ChangedFieldID] INT NOT NULL DEFAULT 0,
+    [ValueBefore] NVARCHAR(255) NULL,
+    [ValueAfter] NVARCHAR(255) NULL,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [DateSent] DATETIME NULL
+)
+GO
+CREATE TABLE [OrderShipmentDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [PackageWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Length] NVARCHAR(255) NULL,
+    [Width] NVARCHAR(255) NULL,
+    [Height] NVARCHAR(255) NULL,
+    [Volume] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [OrderShipmentDetailLabel] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderShipmentDetailID] INT NOT NULL DEFAULT 0,
+    [ItemNo] NVARCHAR(255) NULL,
+    [Barcode] NVARCHAR(255) NULL,
+    [BarcodeFormatEnum] NVARCHAR(255) NULL
+)
+GO
+-- Purchase orders: the instructions printed on them, shipping details, landed cost details and their templates,
+-- cost updates with their charges, and the packages received.
+CREATE TABLE [PurchaseOrderInstruction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Sorting] INT NOT NULL DEFAULT 0,
+    [IsDefault] INT NOT NULL DEFAULT 0,
+    [IsAutoPrint] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrintPosition] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL,
+    [Instruction] NVARCHAR(MAX) NULL,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [PurchaseOrderShippingDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ShipmentID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [VesselName] NVARCHAR(255) NULL,
+    [DespatchDate] DATETIME NULL,
+    [DespatchPortID] INT NOT NULL DEFAULT 0,
+    [ArrivalPortID] INT NOT NULL DEFAULT 0,
+    [ETADate] DATETIME NULL,
+    [ArrivalDate] DATETIME NULL,
+    [BillOfLadingNumber] NVARCHAR(255) NULL,
+    [BillOfLadingDate] DATETIME NULL,
+    [CopyDocsReceived] DATETIME NULL,
+    [OriginalDocsReceived] DATETIME NULL,
+    [PassedOnDate] DATETIME NULL,
+    [PassedOnNote] NVARCHAR(MAX) NULL,
+    [CustomerDeliveryDate] DATETIME NULL,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostMethodID] INT NOT NULL DEFAULT 0,
+    [CostMethodENum] INT NOT NULL DEFAULT 0,
+    [CostLevel] INT NOT NULL DEFAULT 0,
+    [CostBasis] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1IsPercent] INT NOT NULL DEFAULT 0,
+    [Rate2Multiply] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate3Divide] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CostResult] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostDetailTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [IncotermID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostID] INT NOT NULL DEFAULT 0,
+    [Rate1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1IsPercent] INT NOT NULL DEFAULT 0,
+    [Rate2Multiply] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate3Divide] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [OrderTypeID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UpdateNo] NVARCHAR(255) NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdateExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderCostUpdateID] INT NOT NULL DEFAULT 0,
+    [CreditorInvoiceID] INT NOT NULL DEFAULT 0,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ApportionMethodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdateLineExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderCostUpdateID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [ProductCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [ManualOverrideFlag] INT NOT NULL DEFAULT 0,
+    [ProductCostPerc] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase credits: packages, lines, each line's batches and the extra charges.
+CREATE TABLE [PurchaseCreditPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [CreatedAfterDespatch] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseCreditLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] NVARCHAR(255) NULL,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [PurchaseCategoryID] INT NOT NULL DEFAULT 0,
+    [QtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtendedCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseCreditBatchDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [PurchaseCreditLineID] INT NOT NULL DEFAULT 0,
+    [QtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [SerialBatchID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseCreditExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargePriority] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [ManualOverride] INT NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase requests turned into purchase orders: the run and the request lines it took.
+CREATE TABLE [PurchaseRequestToOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequestToOrderNo] NVARCHAR(255) NULL,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [RequestTypeID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductTypeID] INT NOT NULL DEFAULT 0,
+    [ReportGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseRequestToOrderLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequestToOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseRequestLineID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [PurchaseUOMID] INT NOT NULL DEFAULT 0,
+    [CostPrice] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- Sales forecast offsets by period, daily sales totals, and the minimum sales order of a customer (group) and
+-- product (group).
+CREATE TABLE [SalesForecastOffset] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PeriodID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ForecastOffsetQty] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DailySales] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesDate] DATETIME NULL,
+    [CashAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreditAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChequeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EftposAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AccountInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AccountPayments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalGST] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExcise] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_MinSalesOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerGroupID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Multiple] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Value] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EffectiveFrom] DATETIME NULL,
+    [EffectiveTo] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- The server queue: documents (ReferenceTypeEnum an eServerQueueReferenceType) whose processing clsServerQueue runs.
+CREATE TABLE [ServerQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL,
+    [ActionEnum] INT NOT NULL DEFAULT 0,
+    [CurrentlyProcessing] INT NOT NULL DEFAULT 0,
+    [NumberAttempts] INT NOT NULL DEFAULT 0,
+    [SuspendedFlag] INT NOT NULL DEFAULT 0,
+    [LastError] NVARCHAR(255) NULL,
+    [PrinterAreaID] INT NOT NULL DEFAULT 0
+)
+GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
 -- ==== End of the schema ====
