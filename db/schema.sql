@@ -5782,6 +5782,33 @@ CREATE TABLE [ServerQueue] (
     [PrinterAreaID] INT NOT NULL DEFAULT 0
 )
 GO
+-- Employees (the POS staff, salesmen) with their translations. -- shared with manufacturing
+CREATE TABLE [Employee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [IsCounterStaff] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [EmployeeTypeID] INT NOT NULL DEFAULT 0,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT -1,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [PricingDebtorID] INT NOT NULL DEFAULT 0,
+    [CardNumber] NVARCHAR(255) NULL,
+    [MaxDiscount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DefaultWarehouseID] INT NOT NULL DEFAULT 0,
+    [DefaultDepotID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Employee_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL
+)
+GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
 -- ==== End of the schema ====

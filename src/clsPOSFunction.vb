@@ -15,12 +15,12 @@ Public Class clsPOSFunction
         Dim typPOSFunction As New cls_POSFunction
 
         Try
-            ' Only the True result reads a row. On Failure the error is reported, and in every
-            ' case other than True the new object comes back with its default values.
+            ' Only the False (not empty) result reads a row. On Failure the error is reported, and in every
+            ' case other than False the new object comes back with its default values.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True
+                Case TrueFalseErrorType.False
                     ' iRow picks which row of the first table to map, the first by default. An
                     ' index past the end throws, is reported below, and leaves the object
                     ' unfilled.
@@ -31,7 +31,7 @@ Public Class clsPOSFunction
                         typPOSFunction.Description = .Item("Description").ToString
                         ' ReferenceTypeID is not stored in the row. It is looked up from the
                         ' parameter table for POS_Function on every call.
-                        Dim iTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.ID, ePOSAttributeReference.POS_Function, False).ID
+                        Dim iTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_Function, False).ID
                         typPOSFunction.ReferenceTypeID = iTypeID
                     End With
             End Select
@@ -56,7 +56,7 @@ Public Class clsPOSFunction
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                Case TrueFalseErrorType.True
+                Case TrueFalseErrorType.False
                     For Each dtsRow As DataRow In dtsDataset.Tables(0).Rows
                         Dim typPOSFunction As Object
                         typPOSFunction = New cls_POSFunction(typConnection) With {.ID = CLng(dtsRow.Item("ID"))}
@@ -65,7 +65,7 @@ Public Class clsPOSFunction
                         typPOSFunction.Name = dtsRow.Item("Name").ToString
                         typPOSFunction.Description = dtsRow.Item("Description").ToString
                         ' Same lookup as in the single-row mapper, repeated once for every row.
-                        Dim iTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.ID, ePOSAttributeReference.POS_Function, False).ID
+                        Dim iTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_Function, False).ID
                         typPOSFunction.ReferenceTypeID = iTypeID
                         typPOSFunctions.Add(typPOSFunction)
                     Next
@@ -158,7 +158,7 @@ Public Class clsPOSFunction
             ' ++++++++++++++++++++++++++
             ' Insert [POSAttribute]
             ' ++++++++++++++++++++++++++
-            typPOSFunction.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.ID, ePOSAttributeReference.POS_Function, False).ID
+            typPOSFunction.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_Function, False).ID
 
             For Each typAttribute As cls_POSAttribute In typPOSFunction.AttributeList
                 typAttribute.ReferenceID = typPOSFunction.ID
@@ -458,9 +458,9 @@ Public Class clsPOSFunction
                     Return False
                 ' Any row means the name is taken. A failed query is reported and treated as not
                 ' existing.
-                Case TrueFalseErrorType.True
-                    Return True
                 Case TrueFalseErrorType.False
+                    Return True
+                Case TrueFalseErrorType.True
                     Return False
             End Select
 

@@ -341,7 +341,7 @@ Public Class clsPOSGroup
     Public Shared Function GetPOSGroup(ByVal lPOSGroupID As Long, ByVal typConnection As clsConnectionVars) As cls_POSGroup
         Dim typPOSGroup As New cls_POSGroup
         Try
-            typPOSGroup = GetPOSGroup(" WHERE [ID] = " & lPOSGroupID, typConnection)
+            typPOSGroup = GetPOSGroup(" WHERE [PG].[ID] = " & lPOSGroupID, typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name _
                                                  , ex _

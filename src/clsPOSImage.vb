@@ -107,6 +107,7 @@ Public Class clsPOSImage
             typConnection.dbcConnector.BeginTransaction()
             Dim sSQL As String = clsPOSImage.GetSQL_Insert_POSImage(typPOSImage, typConnection)
             bolReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
+            typPOSImage.ID = typConnection.dbcConnector.Identity()
 
             ' Each binding is inserted inside the open transaction, before the commit.
             For Each typDataBindingItem As cls_POSDataBinding In typPOSImage.DataBindingList

@@ -90,7 +90,7 @@ Public Class clsPOSLabel
                         ' The reference type is not stored in the [POSLabel] row. It is looked up
                         ' from the parameter table and is the same for every label. Update and
                         ' delete rely on it to find the label's bindings and click functions.
-                        typPOSLabel.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.ID, ePOSAttributeReference.POS_Label).ID
+                        typPOSLabel.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Label).ID
 
                     End With
             End Select
@@ -122,7 +122,7 @@ Public Class clsPOSLabel
                             typPOSLabel.Name = .Item("Name").ToString
                             typPOSLabel.Description = .Item("Description").ToString
 
-                            typPOSLabel.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.ID, ePOSAttributeReference.POS_Label).ID
+                            typPOSLabel.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Label).ID
                             typPOSLabels.Add(typPOSLabel)
                         End With
                     Next
@@ -150,7 +150,7 @@ Public Class clsPOSLabel
             ' it as their ReferenceID.
             typPOSLabel.ID = typConnection.dbcConnector.Identity
             ' Must be set before the loop, because each attribute copies it.
-            typPOSLabel.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.ID, ePOSAttributeReference.POS_Label).ID
+            typPOSLabel.ReferenceTypeID = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ManageParameters.ReturnTypes.NumField1, ePOSAttributeReference.POS_Label).ID
 
             For Each typPOSAttribute In typPOSLabel.AttributeList
                 typPOSAttribute.ReferenceID = typPOSLabel.ID

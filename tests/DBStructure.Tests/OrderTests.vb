@@ -284,4 +284,33 @@ Public Class OrderTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CancelledSalesOrderReleasesItsCommitmentAndItsVouchers()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
+        Dim lStockID As Long = AddStockRow(typConnection)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim lCancelledID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Cancelled)
+        For Each eStatus In {eSalesOrdFinancialStatus.NonInvoiced, eSalesOrdFinancialStatus.Cancelled}
+            TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eStatus.ToString(), CInt(eStatus))
+        Next
+        Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
+        Dim typFinancialStatuses As New clsSalesOrderFinancialStatusVariables(typConnection)
+        typOrder.FinancialStatusID = clsSalesOrderFinancialStatusVariables.GetStatusID(eSalesOrdFinancialStatus.NonInvoiced, typConnection)
+        ' A voucher sold on the order's line.
+        Dim typVoucher As New cls_Vouchers With {.VoucherNo = "V200", .VoucherValue = 30, .IssueDate = New Date(2026, 7, 1), .ExpiryDate = New Date(2027, 7, 1)}
+        Assert.True(clsVouchers.InsertVouchers(typVoucher, typConnection))
+        typOrder.SalesOrderLines(0).VoucherID = typVoucher.ID
+        Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+        Assert.True(clsVouchers.ActivateVoucher(typVoucher.ID, typOrder, False, typConnection))
+
+        Assert.True(clsSalesOrder.CancelSalesOrder(typOrder.ID, typConnection))
+
+        Assert.Equal(lCancelledID, clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).OperationalStatusID)
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWH] WHERE [ID] = " & lStockID).Tables(0).Rows(0)(0)))
+        Assert.Equal(DBConnector.YesNoType.No, clsVouchers.GetVouchers(typVoucher.ID, typConnection).Active)
+        Assert.Equal(-30, clsVoucherTxn.GetVoucherTxn(" WHERE [VoucherID] = " & typVoucher.ID & " AND [TxnType] = " & CInt(eVoucherTxnType.Cancelled), typConnection).TxnValue, 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
