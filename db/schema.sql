@@ -5782,6 +5782,39 @@ CREATE TABLE [ServerQueue] (
     [PrinterAreaID] INT NOT NULL DEFAULT 0
 )
 GO
+-- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'APP', 'Approved', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'COM', 'Completed', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'CAN', 'Cancelled', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'APP', 'Approved', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'SRC', 'Sourced', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'COM', 'Completed', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'CAN', 'Cancelled', 5)
+GO
+-- The purchase order types that the code knows by number (NumField1 holds ePurchaseOrderType).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'SUNDRY', 'Sundry order', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'INDENT', 'Indent', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'TRANSFER', 'Stock transfer', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4)
+GO
+-- Stored statements of purchase orders: an order's lines (the caller appends ORDER BY Order_By), its batches and its extra charges.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderBatches', 'SELECT [PurchaseOrderBatchDetail].* FROM [PurchaseOrderBatchDetail] WHERE [PurchaseOrderBatchDetail].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderBatchDetail].[PurchaseOrderLineID], [PurchaseOrderBatchDetail].[ID]', '', 'Purchase order batches')
+GO
 -- Employees (the POS staff, salesmen) with their translations. -- shared with manufacturing
 CREATE TABLE [Employee] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

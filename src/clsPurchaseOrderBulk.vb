@@ -9,7 +9,7 @@ Public Class clsPurchaseOrderBulk
         Try
             ' this function is designed to add a new record or update an existing record
             Dim blResult As Boolean
-            Dim strError As String = "", lRecordLock As Long = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE")
+            Dim strError As String = "", lRecordLock As Long = clsRecordLock.GetRecordLockTypeID(eRecordLockType.PurchaseOrder, typConnection)
 
             Dim intI As Integer
 
@@ -356,7 +356,7 @@ Public Class clsPurchaseOrderBulk
     End Function
 
     ''' <summary>
-    ''' Adds each PurchaseOrderBatch quantity to the WMS_ProdWHBatch row with the same serial or
+    ''' Adds each PurchaseOrderBatchDetail quantity to the WMS_ProdWHBatch row with the same serial or
     ''' batch and dates. On an exception it returns an EXEC LogCriticalError statement instead, and
     ''' the caller executes that in place of the update.
     ''' </summary>
@@ -371,20 +371,20 @@ Public Class clsPurchaseOrderBulk
             GetSQL_ReApplyBatchCommit &= " FROM" & vbNewLine
             GetSQL_ReApplyBatchCommit &= " 	(" & vbNewLine
             GetSQL_ReApplyBatchCommit &= "       SELECT "
-            GetSQL_ReApplyBatchCommit &= " 		   SUM(PurchaseOrderBatch.SOHQtyOrdered) AS SOHQtyOrdered "
+            GetSQL_ReApplyBatchCommit &= " 		   SUM(PurchaseOrderBatchDetail.SOHQtyOrdered) AS SOHQtyOrdered "
             GetSQL_ReApplyBatchCommit &= "        , [PurchaseOrder].PrincipalID " & vbNewLine
             GetSQL_ReApplyBatchCommit &= "        , PurchaseOrder.WarehouseID " & vbNewLine
             GetSQL_ReApplyBatchCommit &= "        , PurchaseOrderLine.ProductID " & vbNewLine
-            GetSQL_ReApplyBatchCommit &= "        , PurchaseOrderBatch.SerialBatch " & vbNewLine
-            GetSQL_ReApplyBatchCommit &= "        , PurchaseOrderBatch.UseByDate " & vbNewLine
-            GetSQL_ReApplyBatchCommit &= "        , PurchaseOrderBatch.MfgDate " & vbNewLine
+            GetSQL_ReApplyBatchCommit &= "        , PurchaseOrderBatchDetail.SerialBatch " & vbNewLine
+            GetSQL_ReApplyBatchCommit &= "        , PurchaseOrderBatchDetail.UseByDate " & vbNewLine
+            GetSQL_ReApplyBatchCommit &= "        , PurchaseOrderBatchDetail.MfgDate " & vbNewLine
             GetSQL_ReApplyBatchCommit &= " 		FROM " & vbNewLine
-            GetSQL_ReApplyBatchCommit &= "           [PurchaseOrderBatch] " & vbNewLine
-            GetSQL_ReApplyBatchCommit &= "       INNER JOIN [PurchaseOrderLine] ON PurchaseOrderLine.ID = PurchaseOrderBatch.PurchaseOrderLineID " & vbNewLine
+            GetSQL_ReApplyBatchCommit &= "           [PurchaseOrderBatchDetail] " & vbNewLine
+            GetSQL_ReApplyBatchCommit &= "       INNER JOIN [PurchaseOrderLine] ON PurchaseOrderLine.ID = PurchaseOrderBatchDetail.PurchaseOrderLineID " & vbNewLine
             GetSQL_ReApplyBatchCommit &= "       INNER JOIN PurchaseOrder ON [PurchaseOrder].ID = [PurchaseOrderLine].[PurchaseOrderID] " & vbNewLine
             GetSQL_ReApplyBatchCommit &= "       WHERE [PurchaseOrder].[ID] = " & lPurchaseOrderID & vbNewLine
-            GetSQL_ReApplyBatchCommit &= "       GROUP BY PurchaseOrder.PrincipalID, PurchaseOrder.WarehouseID, PurchaseOrderLine.ProductID, PurchaseOrderBatch.SerialBatch "
-            GetSQL_ReApplyBatchCommit &= "       , PurchaseOrderBatch.UseByDate, PurchaseOrderBatch.MfgDate" & vbNewLine
+            GetSQL_ReApplyBatchCommit &= "       GROUP BY PurchaseOrder.PrincipalID, PurchaseOrder.WarehouseID, PurchaseOrderLine.ProductID, PurchaseOrderBatchDetail.SerialBatch "
+            GetSQL_ReApplyBatchCommit &= "       , PurchaseOrderBatchDetail.UseByDate, PurchaseOrderBatchDetail.MfgDate" & vbNewLine
             GetSQL_ReApplyBatchCommit &= " 	) AS PurchaseOrderBatches" & vbNewLine
             GetSQL_ReApplyBatchCommit &= " 	INNER JOIN" & vbNewLine
             GetSQL_ReApplyBatchCommit &= " 	[WMS_ProdWHBatch] " & vbNewLine
@@ -493,7 +493,7 @@ Public Class clsPurchaseOrderBulk
                             ' afterwards, so the remaining lines are counted and the deleted line
                             ' is not.
                             strSQL = clsPurchaseOrderLine.GetSQL_RollbackPurchaseOrderLines(.PurchaseOrderID, ._UOMID, ._OrderTypeID, typConnection) & vbNewLine
-                            strSQL = strSQL & "DELETE FROM PurchaseOrderBatchDetail WHERE PurchaseOrderID = " & .ID & vbNewLine
+                            strSQL = strSQL & "DELETE FROM PurchaseOrderBatchDetail WHERE PurchaseOrderLineID = " & .ID & vbNewLine
                             strSQL = strSQL & "DELETE FROM PurchaseOrderLine WHERE ID = " & .ID
 
                             blResult = typConnection.dbcConnector.ExecTransaction(strSQL)

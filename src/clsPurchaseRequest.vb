@@ -586,11 +586,11 @@ Public Class clsPurchaseRequest
             Select Case typPurchaseRequest.StatusID
                 ' Status values come from clsPurchaseRequestVar at runtime, so the cases are
                 ' compared with values looked up on each call.
-                Case clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Cancelled, typConnection)
+                Case clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID)
                     typConnection.chlHandler.MLMsg_Handler("CancelPurchaseRequest_1", MsgBoxStyle.Exclamation, New String() {typPurchaseRequest.RequestNo})
                     Return False
 
-                Case clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Completed, typConnection)
+                Case clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID)
                     typConnection.chlHandler.MLMsg_Handler("CancelPurchaseRequest_3", MsgBoxStyle.Exclamation)
                     Return False
             End Select
@@ -615,13 +615,13 @@ Public Class clsPurchaseRequest
             End If
 
             sSQL = " UPDATE PurchaseRequest "
-            sSQL = sSQL & " SET StatusID = " & clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Cancelled, typConnection)
+            sSQL = sSQL & " SET StatusID = " & clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID)
             sSQL = sSQL & " WHERE ID = " & lPurchaseRequestID
             bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             'Cancel all the lines for mainly display purposes
             sSQL = sSQL & " UPDATE PurchaseRequestLine "
-            sSQL = sSQL & "    SET LineStatusID = " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Cancelled, typConnection)
+            sSQL = sSQL & "    SET LineStatusID = " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID)
             sSQL = sSQL & " WHERE PurchaseRequestID = " & lPurchaseRequestID
             bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
 
@@ -700,7 +700,7 @@ Public Class clsPurchaseRequest
             ' // Reverse the entire purchase request and its lines
             ' //------------------------------------------------------------------------------
             ' // Can only reverse when approved 
-            If typPurchaseRequest.StatusID <> clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Approved, typConnection) Then
+            If typPurchaseRequest.StatusID <> clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID) Then
                 typConnection.chlHandler.MLMsg_Handler("ReversePurchaseRequest_1", MsgBoxStyle.Exclamation, New String() {typPurchaseRequest.RequestNo})
                 Return False
             End If
@@ -724,12 +724,12 @@ Public Class clsPurchaseRequest
             End If
 
             sSQL = " UPDATE PurchaseRequest "
-            sSQL = sSQL & " SET StatusID = " & clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Entered, typConnection)
+            sSQL = sSQL & " SET StatusID = " & clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
             sSQL = sSQL & " WHERE ID = " & lPurchaseRequestID
             bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             sSQL = sSQL & " UPDATE PurchaseRequestLine "
-            sSQL = sSQL & "    SET LineStatusID = " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Entered, typConnection)
+            sSQL = sSQL & "    SET LineStatusID = " & clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
             sSQL = sSQL & " WHERE PurchaseRequestID = " & lPurchaseRequestID
             bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
 

@@ -295,7 +295,7 @@ Public Class clsSalesOrderBulk
                         success = clsSalesOrder.CancelSalesOrder(typOrderLine.SalesOrderID, typConnection, True, True)
                     Else
                         strSQL = clsSalesOrderLine.GetSQL_RollbackCommitments(typOrderLine.SalesOrderID, 0, typOrderLine._OrigProductUOMID, typConnection, True, False) & vbNewLine
-                        strSQL &= "DELETE FROM SalesOrderBatchDetail WHERE SalesOrderID = " & typOrderLine.ID & vbNewLine
+                        strSQL &= "DELETE FROM SalesOrderBatchDetail WHERE SalesOrderLineID = " & typOrderLine.ID & vbNewLine
                         strSQL &= "DELETE FROM SalesOrderLine WHERE ID = " & typOrderLine.ID
                         success = typConnection.dbcConnector.ExecTransaction(strSQL)
                         If success Then

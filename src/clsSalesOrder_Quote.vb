@@ -415,7 +415,7 @@ Public Class clsSalesOrder_Quote
 
 			' The fleet is loaded only when the SALES_ORDER default SO_VEHICLE matches the Yes
 			' value. Otherwise Fleet is left as it was.
-			If Val(_typDefault.GetValue("SO_VEHICLE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) <> clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.description) Then
+			If Val(_typDefault.GetValue("SO_VEHICLE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) <> clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID) Then
 				Exit Sub
 			End If
 

@@ -313,4 +313,23 @@ Public Class OrderTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CancelledPurchaseRequestAndItsLinesTakeTheCancelledStatus()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
+        Dim typRequest As cls_PurchaseRequest = NewSundryRequest()
+        typRequest.StatusID = clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
+        Assert.Equal("PR000001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+
+        Assert.True(clsPurchaseRequest.CancelPurchaseRequest(typRequest.ID, typConnection))
+
+        Dim lCancelledID As Long = CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID))
+        Assert.Equal(lCancelledID, clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection).StatusID)
+        Assert.Equal(clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID),
+                     typConnection.dbcConnector.GetDataSet("SELECT [LineStatusID] FROM [PurchaseRequestLine]").Tables(0).Rows(0)(0).ToString())
+        ' A cancelled request is not cancelled again.
+        Assert.False(clsPurchaseRequest.CancelPurchaseRequest(typRequest.ID, typConnection))
+        Assert.Contains("CancelPurchaseRequest_1", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

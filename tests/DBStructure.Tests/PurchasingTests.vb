@@ -163,4 +163,26 @@ Public Class PurchasingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub OrderReadBackInFullKeepsItsBatchesWhenSavedAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        typOrder.PurchaseOrderLines(0).BatchDetailLines.Add(New cls_PurchaseOrderBatchDetail With {.SerialBatch = "B7", .QtyOrdered = 3})
+        Assert.Equal("PO0001-00", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+
+        Dim typRead As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrderDetails(typOrder.ID, typConnection, True)
+        Assert.Equal(3D, typRead.PurchaseOrderLines.Single().QtyOrdered)
+        Assert.Equal("WIDGET", typRead.PurchaseOrderLines(0)._ProductCode)
+        Assert.Equal("B7", typRead.PurchaseOrderLines(0).BatchDetailLines.Single().SerialBatch)
+
+        typRead.Reference = "Q-2"
+        Assert.True(clsPurchaseOrder.UpdatePurchaseOrder(typRead, False, typConnection))
+        Assert.Equal("Q-2", clsPurchaseOrder.GetPurchaseOrder(typOrder.ID, typConnection, True).Reference)
+        Assert.Equal("B7", typConnection.dbcConnector.GetDataSet("SELECT [SerialBatch] FROM [PurchaseOrderBatchDetail] WHERE [PurchaseOrderID] = " & typOrder.ID).Tables(0).Rows.Cast(Of DataRow).Single()(0).ToString())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
