@@ -102,4 +102,27 @@ Public Class CustomerOrderTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub OrderSavedWithTheCarrierTabKeepsItsShipmentDetails()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddOrderNumbering(typConnection)
+        AddStockRow(typConnection)
+        ' The carrier tab is on: the order's packages for the carrier are saved with it.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'SHOW_CARRIER_TAB', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Dim lPalletID As Long = TestDatabase.AddParam(typConnection, "PACKAGE_TYPE", "PLT", 0)
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        typOrder.CustomerOrderShipmentDetails.Add(New cls_CustomerOrderShipmentDetail With {.Qty = 2, .PackageTypeID = lPalletID, .PackageWeight = 120.5D, .TotalWeight = 241D, .Length = 1.2D, .Width = 1D, .Height = 1.5D, .Volume = 3.6D})
+
+        Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+        Dim typRead As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrder(typOrder.ID, typConnection, True)
+        Assert.True(clsCustomerOrder.GetOrderShipmentDetails(typRead, typConnection))
+
+        Dim typDetail As cls_CustomerOrderShipmentDetail = typRead.CustomerOrderShipmentDetails.Single()
+        Assert.Equal(2, typDetail.Qty)
+        Assert.Equal(lPalletID, typDetail.PackageTypeID)
+        Assert.Equal(241D, typDetail.TotalWeight)
+        Assert.Equal(3.6D, typDetail.Volume)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

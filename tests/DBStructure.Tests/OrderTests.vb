@@ -332,4 +332,25 @@ Public Class OrderTests
         Assert.Contains("CancelPurchaseRequest_1", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ManualPriceChangeOnASavedOrderIsAudited()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
+        AddStockRow(typConnection)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
+        Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+
+        Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrderDetail(typOrder.ID, typConnection)
+        typRead.SalesOrderLines(0).ManualPrice = DBConnector.YesNoType.Yes
+        typRead.SalesOrderLines(0).UnitPrice = 2.2
+        Assert.True(clsSalesOrder.UpdateSalesOrder(typRead, False, False, False, False, typConnection))
+
+        Dim typAudit As cls_SalesOrderLineAudit = clsSalesOrderLineAudit.GetSalesOrderLineAudit(" WHERE [OrderLineID] = " & typRead.SalesOrderLines(0).ID, typConnection)
+        Assert.Equal(2.5, typAudit.PreviousPrice, 2)
+        Assert.Equal(2.2, typAudit.NewPrice, 2)
+        Assert.Equal(2.2, CDbl(typConnection.dbcConnector.GetDataSet("SELECT [UnitPrice] FROM [SalesOrderLine]").Tables(0).Rows(0)(0)), 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
