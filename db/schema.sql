@@ -439,7 +439,35 @@ CREATE TABLE [PurchaseCredit] (
     [LastUpdated] DATETIME NULL,
     [LastUpdatedByID] INT NOT NULL DEFAULT 0,
     [FinancialStatusID] INT NOT NULL DEFAULT 0,
-    [InvoiceID] INT NOT NULL DEFAULT 0
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [ReceiverManFlag] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [RequestedByID] INT NOT NULL DEFAULT 0,
+    [AcceptedByID] INT NOT NULL DEFAULT 0,
+    [DespatchedByID] INT NOT NULL DEFAULT 0,
+    [AllowEarlyFlag] INT NOT NULL DEFAULT 1,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverTelephoneNo] NVARCHAR(255) NULL,
+    [ConsignmentRef] NVARCHAR(255) NULL,
+    [Instructions] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DespatchNotes] NVARCHAR(MAX) NULL,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [DeliverByDate] DATETIME NULL,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
 -- The parameters every job reads: the Yes/No list (NumField1 holds YesNoType), the client
@@ -5819,6 +5847,41 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
 GO
 -- Stored statement of sales order templates: a template's lines with the stock of their products (the caller appends ORDER BY Order_By).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdSalesOrderLines_Template', 'SELECT * FROM ( SELECT [SalesOrderLine_Template].[ID] , [SalesOrderLine_Template].[SalesOrderID] , [SalesOrderLine_Template].[LineNumber] , [SalesOrderLine_Template].[LineTypeID] , [SalesOrderLine_Template].[ProductID] , [SalesOrderLine_Template].[ProductUOMID] , [SalesOrderLine_Template].[QtyOrdered] , [SalesOrderLine_Template].[SOHQtyOrdered] , [SalesOrderLine_Template].[QtyShipped] , [SalesOrderLine_Template].[SOHQtyShipped] , [SalesOrderLine_Template].[BackOrderQty] , [SalesOrderLine_Template].[LineCompleted] , [SalesOrderLine_Template].[UnitCost] , 0 AS [LocalUnitPrice] , [SalesOrderLine_Template].[TaxID] , [SalesOrderLine_Template].[ExciseID] , [SalesOrderLine_Template].[ExciseUnit] , [SalesOrderLine_Template].[ExciseRate] , [SalesOrderLine_Template].[TaxRate] , [SalesOrderLine_Template].[Tax] , [SalesOrderLine_Template].[LineTotal] , [SalesOrderLine_Template].[LineExtension] , 0 AS [LocalLineExtension] , [SalesOrderLine_Template].[Comment] , [SalesOrderLine_Template].[Tint] , [SalesOrderLine_Template].[InvoiceLineID] , [SalesOrderLine_Template].[ConsolidPickingSlipID] , [SalesOrderLine_Template].[SOHQuantity] , [SalesOrderLine_Template].[DiscPercentage] , [SalesOrderLine_Template].[DiscountAmount] , [SalesOrderLine_Template].[UnitPrice] , [SalesOrderLine_Template].[DespatchDate] , [SalesOrderLine_Template].[ManualPrice] , [SalesOrderLine_Template].[CataloguePrice] , 0 AS VoucherID , SalesOrder_Template.WarehouseID AS WarehouseID , 0 AS ConsignmentID , 0 AS OrigSalesOrderLineID , CASE WHEN Product.SundryItem = 1 THEN [SalesOrderLine_Template].[ProductDesc] ELSE ISNULL(Product_ML.LongDescription, Product.LongDescription) END AS ProductDesc , [SalesOrderLine_Template].[ProductID] AS [OrigProductID] , [SalesorderLine_Template].[PromotionPriceID] , [SalesorderLine_Template].[UnitPriceDiscPerc] , [SalesOrderLine_Template].[KiloPriced] , [SalesOrderLine_Template].[TotalWeightEntered] , [SalesOrderLine_Template].[PricingEffectiveID] , [SalesOrderLine_Template].[OnCostFreight] , [SalesOrderLine_Template].[TotalWeight] , [SalesOrderLine_Template].[TotalVolume] , [SalesOrderLine_Template].[SystemPrice] , [SalesOrderLine_Template].[PromoDiscValue] , [SalesOrderLine_Template].[ManualCost] , '''' as ColorRow , 0 AS ProductCostProvisionalFlag , 0 AS NonInventory , 0 AS PurchaseOrderLineID , '''' AS PurchaseOrderNo , [Product].[KiloPriced] as ProductKiloPriced , [Product].[AlwaysPackaged] , [Product].[PackSize] , [Product].[NonInventoryItem] AS NonInventoryItem , [Product].[ProductGroupID] , [Product].[ProductStyleID] , [Product].[Code] AS [ProductCode] , [ProductUOMParam].[Code] AS [ProductUOMCode] , [TaxParam].[Code] AS [TaxCode] , [Excise].[Code] AS [ExciseCode] , [Product].[TraceabilityID] , ISNULL([Product].[SundryItem], 0) AS SundryItem , [ProductUOM].[ConversionQty] AS UOMConvQty , [SalesOrderLine_Template].[QtyOrdered] AS [OrigQtyOrdered] , [SalesOrderLine_Template].[DespatchDate] AS [OrigDespatchDate] , [SalesOrderLine_Template].[QtyShipped] AS [OrigQtyShipped] , [SalesOrderLine_Template].[UnitPrice] AS [OrigUnitPrice] , [SalesOrderLine_Template].[ManualPrice] AS [OrigManualPrice] , [SalesOrderLine_Template].[ProductUOMID] AS [OrigProductUOMID] , [SalesOrderLine_Template].[DiscPercentage] AS [OrigDiscPercentage] , CASE WHEN SalesOrder_Template.IsCreditNote = 1 THEN 0 ELSE [SalesOrderLine_Template].[SOHQuantity] END AS [OrigSOHQuantity] , WMS_ProdWH.BinLocationID , [WMS_ProdWH].[SOHQty] - [WMS_ProdWH].[CommittedQty] - [WMS_ProdWH].[MFGCommittedQty] - [WMS_ProdWH].[StocktakeQty] AS AvailQty, [WMS_ProdWH].[SOHQty] AS StockSOHQty , [WMS_ProdWH].[OnOrderQty] + [WMS_ProdWH].[MFGOnOrderQty] AS StockOnOrderQty , [WMS_ProdWH].[CommittedQty] + [WMS_ProdWH].[MFGCommittedQty] AS StockCommittedQty , [WMS_ProdWH].[StocktakeQty] , [WMS_ProdWH].[MinOrderQty] , [WMS_ProdWH].[OrderMultiple] , CAST(0 AS BigInt) AS ProdWHBatchBinID , CASE WHEN [SalesOrderLine_Template].[QtyShipped] >= 0 THEN 1 ELSE 0 END AS DebitLine , 0 AS LitreUOMID , 0 AS LitreConversionQty , CASE WHEN [SalesOrderLine_Template].[ManualPrice] = 1 THEN [SalesOrderLine_Template].[UnitPrice] * (1 + ([SalesOrderLine_Template].[TaxRate] / 100)) ELSE 0.00 END AS UnitPriceInclTax , ProductUOM.UOMID AS ParamUOMID , ProductUOM_SOH.ID AS SOHProductUOMID , [ProductUOMParam_SOH].[Code] AS [SOHProductUOMCode] , CustProd.ProductCode AS [CustProdCode] , CustProd.ProductDescription AS [CustProdDesc] , 0 AS RequiresDelivery , '''' AS RequiresDeliveryDesc FROM [SalesOrderLine_Template] LEFT JOIN [SalesOrder_Template] ON SalesOrder_Template.ID = SalesOrderLine_Template.SalesOrderID LEFT JOIN [WMS_ProdWH] ON (WMS_ProdWH.WarehouseID = SalesOrder_Template.WarehouseID AND WMS_ProdWH.ProductID = SalesOrderLine_Template.ProductID AND WMS_ProdWH.PrincipalID = -1 ) LEFT JOIN [Product] ON [Product].[ID] = [SalesOrderLine_Template].[ProductID] LEFT JOIN [Product_ML] ON ([Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% ) LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [SalesOrderLine_Template].[ProductUOMID] LEFT JOIN [Param] AS [ProductUOMParam] ON [ProductUOMParam].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [ProductUOMParam_ML] ON ([ProductUOMParam_ML].[ParamID] = [ProductUOMParam].[ID] AND [ProductUOMParam_ML].[LanguageID] = %LangID% ) LEFT JOIN [ProdAltUOM] AS [ProductUOM_SOH] ON [ProductUOM_SOH].[ProductID] = [Product].[ID] AND [ProductUOM_SOH].[UOMID] = [Product].[SOH_UOMID] LEFT JOIN [Param] AS [ProductUOMParam_SOH] ON [ProductUOMParam_SOH].[ID] = [ProductUOM_SOH].[UOMID] LEFT JOIN [Param_ML] AS [ProductUOMParam_SOH_ML] ON ([ProductUOMParam_SOH_ML].[ParamID] = [ProductUOMParam_SOH].[ID] AND [ProductUOMParam_SOH_ML].[LanguageID] = %LangID% ) LEFT JOIN [Param] AS [TaxParam] ON [TaxParam].[ID] = [SalesOrderLine_Template].[TaxID] LEFT JOIN [Param_ML] AS [TaxParam_ML] ON ([TaxParam_ML].[ParamID] = [TaxParam].[ID] AND [TaxParam_ML].[LanguageID] = %LangID% ) LEFT JOIN [Param] AS [Excise] ON [Excise].[ID] = [SalesOrderLine_Template].[ExciseID] LEFT JOIN [Param_ML] AS [Excise_ML] ON ([Excise_ML].[ParamID] = [Excise].[ID] AND [Excise_ML].[LanguageID] = %LangID% ) LEFT JOIN [WMS_CustomerProduct] AS [CustProd] ON ( [CustProd].[ProductID] = [Product].[ID] AND [CustProd].[Active] = 1 AND [CustProd].[CustomerID] = SalesOrder_Template.CustomerID ) ) AS [SalesOrderLine_Template] WHERE [SalesOrderID] = %SalesOrderID%', '[LineNumber], [ID]', 'Sales order template lines')
+GO
+-- Stored statements of purchase credits: a credit's lines, their batches and its extra charges; and a purchase order's extra charges.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditProduct', 'SELECT [PurchaseCreditLine].[ID], [PurchaseCreditLine].[LineNumber], [PurchaseCreditLine].[PurchaseCreditID], [PurchaseCreditLine].[ProductID], [PurchaseCreditLine].[ProductUOMID], [PurchaseCreditLine].[PurchaseCategoryID], [PurchaseCreditLine].[QtyCredited], [PurchaseCreditLine].[SOHQtyCredited], [PurchaseCreditLine].[QtyDespatched], [PurchaseCreditLine].[SOHQtyDespatched], [PurchaseCreditLine].[UnitCost], [PurchaseCreditLine].[LineExtendedCost], [PurchaseCreditLine].[Tax], [PurchaseCreditLine].[LineTotal], [PurchaseCreditLine].[TaxID], [PurchaseCreditLine].[Notes], [PurchaseCreditLine].[ManualPrice], [PurchaseCreditLine].[ProductID] AS [OrigProductID], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseCreditLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode] FROM [PurchaseCreditLine] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseCreditLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseCreditLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditLine].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditLine].[ID]', '', 'Purchase credit lines')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditBatches', 'SELECT [PurchaseCreditBatchDetail].*, [WMS_ProdWHBatchBin].[BinLocationID] FROM [PurchaseCreditBatchDetail] LEFT JOIN [WMS_ProdWHBatchBin] ON [WMS_ProdWHBatchBin].[ID] = [PurchaseCreditBatchDetail].[ProdWHBatchBinID] WHERE [PurchaseCreditBatchDetail].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditBatchDetail].[PurchaseCreditLineID], [PurchaseCreditBatchDetail].[ID]', '', 'Purchase credit batches')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditExtraCharge', 'SELECT [PurchaseCreditExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseCreditExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseCreditExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditExtraCharges].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditExtraCharges].[ChargePriority], [PurchaseCreditExtraCharges].[ID]', '', 'Purchase credit extra charges')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderExtraCharges', 'SELECT [PurchaseOrderExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseOrderExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseOrderExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseOrderExtraCharges].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderExtraCharges].[ChargePriority], [PurchaseOrderExtraCharges].[ID]', '', 'Purchase order extra charges')
+GO
+-- Extra charges (freight, handling, ...) that orders and credits carry, with their translations. -- shared with transport
+CREATE TABLE [ExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT -1,
+    [NonEditable] INT NOT NULL DEFAULT 0,
+    [ApplyFuelLevy] INT NOT NULL DEFAULT 0,
+    [ApplyToMinimum] INT NOT NULL DEFAULT 0,
+    [PricingCodePID] INT NOT NULL DEFAULT 0,
+    [UseCostCentreFlag] INT NOT NULL DEFAULT 0,
+    [ManualServiceFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ExtraCharge_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
 GO
 -- Employees (the POS staff, salesmen) with their translations. -- shared with manufacturing
 CREATE TABLE [Employee] (

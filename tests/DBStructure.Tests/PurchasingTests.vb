@@ -185,4 +185,51 @@ Public Class PurchasingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BestSupplierIsTheActiveOneRankedFirstAndANewFirstMovesTheOthersDown()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each typSupplierProduct In {New cls_WMS_SupplierProduct With {.ProductID = 31, .SupplierID = 7, .UOMID = 4, .Ranking = 1, .Active = DBConnector.YesNoType.No, .ProductCode = "AC-31", .CurrentPrice = 2.1D},
+                                        New cls_WMS_SupplierProduct With {.ProductID = 31, .SupplierID = 8, .UOMID = 4, .Ranking = 2, .ProductCode = "BX-31", .ProductDescription = "Widget, boxed", .CurrentPrice = 2.3D, .LeadTime = 5}}
+            Assert.True(clsSupplierProduct.InsertWMS_SupplierProduct(typSupplierProduct, typConnection))
+        Next
+
+        Dim typBest As cls_WMS_SupplierProduct = clsSupplierProduct.GetBestSupplier(31, 4, typConnection)
+        Assert.Equal(8L, typBest.SupplierID)
+        Assert.Equal("BX-31", typBest.ProductCode)
+        Assert.Equal(5D, typBest.LeadTime)
+
+        ' A new supplier saved as first moves the others' rankings down.
+        Assert.True(clsSupplierProduct.InsertWMS_SupplierProduct(New cls_WMS_SupplierProduct With {.ProductID = 31, .SupplierID = 9, .UOMID = 4, .Ranking = 1, .ProductCode = "CZ-31", ._UpdateOtherRankings = True}, typConnection))
+        Assert.Equal(9L, clsSupplierProduct.GetBestSupplier(31, 4, typConnection).SupplierID)
+        Assert.Equal(3, clsSupplierProduct.GetWMS_SupplierProduct(8, 31, 4, typConnection).Ranking)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseCreditIsReadBackWithItsLinesChargesAndPackages()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('ACME', 'Acme Supplies')"))
+        Dim lSupplierID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [Charged], [ChargedID], [SupplierID], [WarehouseID], [Reference], [CreditDate]) VALUES ('PC0001', @Charged, @SupplierID, @SupplierID, 1, 'Damaged', @Date)",
+                                                       New Hashtable From {{"@Charged", 0}, {"@SupplierID", lSupplierID}, {"@Date", New Date(2026, 9, 1)}}))
+        Dim lCreditID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ExtraCharge] ([Code], [Description]) VALUES ('FRT', 'Freight')"))
+        Dim lFreightID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsPurchaseCreditLine.InsertPurchaseCreditLine(New cls_PurchaseCreditLine With {.LineNumber = "1", .PurchaseCreditID = lCreditID, .ProductID = lProductID, .ProductUOMID = lUOMID, .QtyCredited = 2, .SOHQtyCredited = 24, .UnitCost = 2.5, .LineExtendedCost = 5, .LineTotal = 5}, typConnection))
+        Assert.True(clsPurchaseCreditExtraCharges.InsertPurchaseCreditExtraCharges(New cls_PurchaseCreditExtraCharges With {.PurchaseCreditID = lCreditID, .ChargeID = lFreightID, .ChargeQuantity = 1, .ChargeTotal = 8}, typConnection))
+        Assert.True(clsPurchaseCreditPackage.InsertPurchaseCreditPackage(New cls_PurchaseCreditPackage With {.PurchaseCreditID = lCreditID, .PackageID = 55}, typConnection))
+
+        Dim typCredit As cls_PurchaseCredit = clsPurchaseCredit.GetPurchaseCreditDetails(lCreditID, typConnection)
+
+        Assert.Equal("Damaged", typCredit.Reference)
+        Assert.Equal("Acme Supplies", typCredit.Supplier.Name)
+        Assert.Equal(24, typCredit.PurchaseCreditLines.Single().SOHQtyCredited, 2)
+        Assert.Equal("WIDGET", typCredit.PurchaseCreditLines(0)._ProductCode)
+        Assert.Equal("FRT", typCredit.PurchaseCreditExtraCharges.Single()._ChargeCode)
+        Assert.Equal(55L, typCredit.PackageLines.Single().PackageID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
