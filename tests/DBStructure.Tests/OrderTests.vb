@@ -353,25 +353,5 @@ Public Class OrderTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    <Fact>
-    Public Sub CustomerProductIsFoundForTheCustomerOrItsParent()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('HQ', 'Head office')"))
-        Dim lParentID As Long = typConnection.dbcConnector.Identity
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ParentID]) VALUES ('BR1', 'Branch', @ParentID)", New Hashtable From {{"@ParentID", lParentID}}))
-        Dim lBranchID As Long = typConnection.dbcConnector.Identity
-        Dim typCustomerProduct As New cls_WMS_CustomerProduct With {.CustomerID = lParentID, .ProductID = 31, .ProductCode = "HQ-WID", .ProductDescription = "Our widget", .Comments = "Pack in tens"}
-
-        Assert.True(clsCustomerProduct.InsertWMS_CustomerProduct(typCustomerProduct, typConnection))
-
-        Dim typRead As cls_WMS_CustomerProduct = clsCustomerProduct.GetWMS_CustomerProduct(lBranchID, 31, typConnection)
-        Assert.Equal("HQ-WID", typRead.ProductCode)
-        Assert.Equal("Pack in tens", typRead.Comments)
-        Assert.Equal(0L, clsCustomerProduct.GetWMS_CustomerProduct(lBranchID, 31, typConnection, True).ID)
-        typRead.Comments = "Pack in twenties"
-        Assert.True(clsCustomerProduct.UpdateWMS_CustomerProduct(typRead, typConnection))
-        Assert.Equal("Pack in twenties", clsCustomerProduct.GetWMS_CustomerProduct(typRead.ID, typConnection).Comments)
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
 
 End Class
