@@ -437,7 +437,37 @@ CREATE TABLE [PurchaseCredit] (
     [PickingSlipPrinted] INT NOT NULL DEFAULT 0,
     [DespatchDocketPrinted] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
-    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [ReceiverManFlag] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [RequestedByID] INT NOT NULL DEFAULT 0,
+    [AcceptedByID] INT NOT NULL DEFAULT 0,
+    [DespatchedByID] INT NOT NULL DEFAULT 0,
+    [AllowEarlyFlag] INT NOT NULL DEFAULT 1,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverTelephoneNo] NVARCHAR(255) NULL,
+    [ConsignmentRef] NVARCHAR(255) NULL,
+    [Instructions] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DespatchNotes] NVARCHAR(MAX) NULL,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [DeliverByDate] DATETIME NULL,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
 -- The parameters every job reads: the Yes/No list (NumField1 holds YesNoType), the client
@@ -1794,7 +1824,27 @@ CREATE TABLE [WMS_SupplierProduct] (
     [Ranking] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
     [MinOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductCode] NVARCHAR(255) NULL,
+    [ProductDescription] NVARCHAR(255) NULL,
+    [LeadTime] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FreightDetails] NVARCHAR(255) NULL,
+    [Comments] NVARCHAR(MAX) NULL,
+    [TariffCode] NVARCHAR(255) NULL,
+    [ImportDutyPct] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PurchaseFreightPct] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ApprovalStatusID] INT NOT NULL DEFAULT 0,
+    [ApprovedDate] DATETIME NULL,
+    [ReviewDate] DATETIME NULL,
+    [ApprovalNotes] NVARCHAR(MAX) NULL,
+    [DelivMo] INT NOT NULL DEFAULT 0,
+    [DelivTu] INT NOT NULL DEFAULT 0,
+    [DelivWe] INT NOT NULL DEFAULT 0,
+    [DelivTh] INT NOT NULL DEFAULT 0,
+    [DelivFr] INT NOT NULL DEFAULT 0,
+    [DelivSa] INT NOT NULL DEFAULT 0,
+    [DelivSu] INT NOT NULL DEFAULT 0,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [POSGroup] (
@@ -1857,7 +1907,8 @@ CREATE TABLE [POSAttribute] (
     [ReferenceID] INT NOT NULL,
     [ReferenceTypeID] INT NOT NULL,
     [AttributeName] NVARCHAR(255) NULL,
-    [AttributeValue] NVARCHAR(4000) NULL
+    [AttributeValue] NVARCHAR(4000) NULL,
+    [LastUpdated] DATETIME NULL
 )
 GO
 CREATE TABLE [POSDataBinding] (
@@ -3093,7 +3144,8 @@ CREATE TABLE [PurchaseOrder] (
     [ExpectedCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [AllowReceiptByCarton] INT NOT NULL DEFAULT 0,
     [TotalCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
-    [ActualReceiptDate] DATETIME NULL
+    [ActualReceiptDate] DATETIME NULL,
+    [AssignedToID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Stock orders (clsStockOrder): stock a principal sends into a warehouse, each order header assigned to
@@ -3507,7 +3559,8 @@ CREATE TABLE [SalesOrderBatchDetail] (
     [PackageID] INT NOT NULL DEFAULT 0,
     [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [PickedFlag] INT NOT NULL DEFAULT 0,
-    [ScannedFlag] INT NOT NULL DEFAULT 0
+    [ScannedFlag] INT NOT NULL DEFAULT 0,
+    [SOHUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
 -- One row per product recently ordered, with the warehouse it was ordered from.
@@ -3887,7 +3940,9 @@ CREATE TABLE [WMS_CustomerProduct] (
     [ProductID] INT NOT NULL DEFAULT 0,
     [ProductCode] NVARCHAR(255) NOT NULL DEFAULT '',
     [ProductDescription] NVARCHAR(255) NOT NULL DEFAULT '',
-    [Active] INT NOT NULL DEFAULT 1
+    [Active] INT NOT NULL DEFAULT 1,
+    [Comments] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL
 )
 GO
 -- Senders and receivers of goods (a line may be for one of them); only what sales order lines read.
@@ -4899,6 +4954,962 @@ GO
 -- (issue 16 writes here)
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
+-- POS: the activity log of the tills (POSActivityID an EnumPOSActivityLog), the screens' controls (click functions,
+-- functions, grids, images, labels, text boxes, tree lists, each on a POSGroup), products and their groups, parked
+-- sales and the terminal groups.
+CREATE TABLE [POSActivityLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [POSActivityID] INT NOT NULL DEFAULT 0,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [ActivityTime] DATETIME NULL,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSClickFunction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [Sequence] INT NOT NULL DEFAULT 0,
+    [ClickFunction] NVARCHAR(255) NULL,
+    [ApplyToObject] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [POSFunction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSGrid] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SQLStatementName] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSImage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSLabel] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSParkedSalesOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [MachineName] NVARCHAR(255) NULL,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ParkedDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [POSProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SQLFilter] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSProductGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSProductID] INT NOT NULL DEFAULT 0,
+    [POSGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [POSTerminalGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [POSTextbox] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSTreeList] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- Postcodes and suburbs, and the pickup/delivery area each suburb falls in (per customer in PostCodeToDeliveryAreaCustomer).
+CREATE TABLE [Postcode] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Postcode] NVARCHAR(255) NULL,
+    [Suburb] NVARCHAR(255) NULL,
+    [State] NVARCHAR(255) NULL,
+    [StateID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CountryID] INT NOT NULL DEFAULT 0,
+    [PostcodeTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PostCodeToDeliveryArea] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Suburb] NVARCHAR(255) NULL,
+    [PostCode] NVARCHAR(255) NULL,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PostCodeToDeliveryAreaCustomer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PostCodeToDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [DateCreated] DATETIME NULL
+)
+GO
+-- Tills, their registrations on a machine, the float counted into a register, and the till's transactions;
+-- vouchers (gift cards) with their transactions; loyalty customers and their cards.
+CREATE TABLE [Till] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [PrinterID] INT NOT NULL DEFAULT 0,
+    [CashDrawerID] INT NOT NULL DEFAULT 0,
+    [CashBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CutPaperID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Created] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PettyCashBankAccountID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TillRegister] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillID] INT NOT NULL DEFAULT 0,
+    [MachineName] NVARCHAR(255) NULL,
+    [RegisterDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TillRegisterFloat] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [PaymentMethodID] INT NOT NULL DEFAULT 0,
+    [DenominationID] INT NOT NULL DEFAULT 0,
+    [IsClosingBalance] INT NOT NULL DEFAULT 0,
+    [Quantity] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [ApprovedBy] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TillTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillID] INT NOT NULL DEFAULT 0,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [TransactionType] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [TenderType] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TxnDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [DepositID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Vouchers] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [VoucherNo] NVARCHAR(255) NULL,
+    [VoucherTypeID] INT NOT NULL DEFAULT 0,
+    [VoucherValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IssueDate] DATETIME NULL,
+    [ExpiryDate] DATETIME NULL,
+    [RemainingValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [VoucherTxn] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [VoucherID] INT NOT NULL DEFAULT 0,
+    [TxnType] INT NOT NULL DEFAULT 0,
+    [TxnTypeID] INT NOT NULL DEFAULT 0,
+    [TxnValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TxnDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [LoyaltyCustomer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [FirstName] NVARCHAR(255) NULL,
+    [Surname] NVARCHAR(255) NULL,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [Points] INT NOT NULL DEFAULT 0,
+    [PreferredStaffID] INT NOT NULL DEFAULT 0,
+    [TaxExempt] INT NOT NULL DEFAULT 0,
+    [Business] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [LoyaltyCustomerCard] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LoyaltyCustomerID] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Sales quotes and sales order templates: the same columns as SalesOrder, SalesOrderLine and SalesOrderExtraCharge
+-- (a quote's SalesOrderID is the order it became).
+CREATE TABLE [SalesOrder_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProspectID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPickupFlag] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [DestinationManAddress] INT NOT NULL DEFAULT 0,
+    [DestinationName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [DestinationContactName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationTelephoneNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [OperationalStatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
+    [AllowPartialBackorders] INT NOT NULL DEFAULT 0,
+    [Operator] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExciseDutyAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [ConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [TaxExemptFlag] INT NOT NULL DEFAULT 0,
+    [TaxExempt] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [IsDirectInvoice] INT NOT NULL DEFAULT 0,
+    [IsCreditNote] INT NOT NULL DEFAULT 0,
+    [CreditStock] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryRequired] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField2] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField3] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrder_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPickupFlag] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [DestinationManAddress] INT NOT NULL DEFAULT 0,
+    [DestinationName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [DestinationContactName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationTelephoneNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [OperationalStatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
+    [AllowPartialBackorders] INT NOT NULL DEFAULT 0,
+    [Operator] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExciseDutyAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [ConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [TaxExemptFlag] INT NOT NULL DEFAULT 0,
+    [TaxExempt] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [IsDirectInvoice] INT NOT NULL DEFAULT 0,
+    [IsCreditNote] INT NOT NULL DEFAULT 0,
+    [CreditStock] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryRequired] INT NOT NULL DEFAULT 0,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField2] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField3] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderLine_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BackOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineCompleted] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalUnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [ExciseID] INT NOT NULL DEFAULT 0,
+    [ExciseUnit] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalLineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Tint] NVARCHAR(255) NOT NULL DEFAULT '',
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [ConsolidPickingSlipID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscPercentage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [CataloguePrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PromotionPriceID] INT NOT NULL DEFAULT 0,
+    [KiloPriced] INT NOT NULL DEFAULT 0,
+    [TotalWeightEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PricingEffectiveID] INT NOT NULL DEFAULT 0,
+    [OnCostFreight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalVolume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceDiscPerc] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SystemPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualCost] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderLine_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BackOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineCompleted] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [ExciseID] INT NOT NULL DEFAULT 0,
+    [ExciseUnit] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Tint] NVARCHAR(255) NOT NULL DEFAULT '',
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [ConsolidPickingSlipID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscPercentage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [CataloguePrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceInclTax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PromotionPriceID] INT NOT NULL DEFAULT 0,
+    [KiloPriced] INT NOT NULL DEFAULT 0,
+    [TotalWeightEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PricingEffectiveID] INT NOT NULL DEFAULT 0,
+    [OnCostFreight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalVolume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualCost] INT NOT NULL DEFAULT 0,
+    [SystemPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PromoDiscValue] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceDiscPerc] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderExtraCharge_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscAmount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderExtraCharge_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OnCostTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ManualOverride] INT NOT NULL DEFAULT 0
+)
+GO
+-- Sales orders: the audit of a line's price, quantity, unit and discount changes, and the bulk pick slips with
+-- their delivery runs.
+CREATE TABLE [SalesOrderLineAudit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderLineID] INT NOT NULL DEFAULT 0,
+    [DateChange] DATETIME NULL,
+    [PreviousPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NewPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PreviousOrdered] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OrderedQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PrevUOMID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [PrevDiscountPrec] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscountPerc] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderBulkSlip] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SlipNumber] NVARCHAR(255) NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [DateWanted] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [PrintNumber] INT NOT NULL DEFAULT 0,
+    [PrintNeededFlag] INT NOT NULL DEFAULT 0,
+    [ManifestCounter] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderBulkSlipDelivRun] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderBulkSlipID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Customer orders: bulk pick slips, the log of changed fields, and the shipment details (packages) of an order
+-- (ReferenceTypeID, ReferenceID) with their labels.
+CREATE TABLE [CustomerOrderBulkSlip] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SlipNumber] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [DateRequired] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [PrintNeededFlag] INT NOT NULL DEFAULT 0,
+    [ManifestCounter] INT NOT NULL DEFAULT 0,
+    [PrintAscendingFlag] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedFlag] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedByUserID] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [CustomerOrderChangeLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ChangedFieldID] INT NOT NULL DEFAULT 0,
+    [ValueBefore] NVARCHAR(255) NULL,
+    [ValueAfter] NVARCHAR(255) NULL,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [DateSent] DATETIME NULL
+)
+GO
+CREATE TABLE [OrderShipmentDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [PackageWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Volume] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [OrderShipmentDetailLabel] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderShipmentDetailID] INT NOT NULL DEFAULT 0,
+    [ItemNo] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [BarcodeFormatEnum] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase orders: the instructions printed on them, shipping details, landed cost details and their templates,
+-- cost updates with their charges, and the packages received.
+CREATE TABLE [PurchaseOrderInstruction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Sorting] INT NOT NULL DEFAULT 0,
+    [IsDefault] INT NOT NULL DEFAULT 0,
+    [IsAutoPrint] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrintPosition] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL,
+    [Instruction] NVARCHAR(MAX) NULL,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [PurchaseOrderShippingDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ShipmentID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [VesselName] NVARCHAR(255) NULL,
+    [DespatchDate] DATETIME NULL,
+    [DespatchPortID] INT NOT NULL DEFAULT 0,
+    [ArrivalPortID] INT NOT NULL DEFAULT 0,
+    [ETADate] DATETIME NULL,
+    [ArrivalDate] DATETIME NULL,
+    [BillOfLadingNumber] NVARCHAR(255) NULL,
+    [BillOfLadingDate] DATETIME NULL,
+    [CopyDocsReceived] DATETIME NULL,
+    [OriginalDocsReceived] DATETIME NULL,
+    [PassedOnDate] DATETIME NULL,
+    [PassedOnNote] NVARCHAR(MAX) NULL,
+    [CustomerDeliveryDate] DATETIME NULL,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostMethodID] INT NOT NULL DEFAULT 0,
+    [CostMethodENum] INT NOT NULL DEFAULT 0,
+    [CostLevel] INT NOT NULL DEFAULT 0,
+    [CostBasis] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1IsPercent] INT NOT NULL DEFAULT 0,
+    [Rate2Multiply] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate3Divide] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CostResult] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostDetailTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [IncotermID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostID] INT NOT NULL DEFAULT 0,
+    [Rate1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1IsPercent] INT NOT NULL DEFAULT 0,
+    [Rate2Multiply] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate3Divide] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [OrderTypeID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UpdateNo] NVARCHAR(255) NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdateExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderCostUpdateID] INT NOT NULL DEFAULT 0,
+    [CreditorInvoiceID] INT NOT NULL DEFAULT 0,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ApportionMethodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdateLineExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderCostUpdateID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [ProductCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [ManualOverrideFlag] INT NOT NULL DEFAULT 0,
+    [ProductCostPerc] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase credits: packages, lines, each line's batches and the extra charges.
+CREATE TABLE [PurchaseCreditPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [CreatedAfterDespatch] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseCreditLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] NVARCHAR(255) NULL,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [PurchaseCategoryID] INT NOT NULL DEFAULT 0,
+    [QtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtendedCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseCreditBatchDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [PurchaseCreditLineID] INT NOT NULL DEFAULT 0,
+    [QtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [SerialBatchID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseCreditExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargePriority] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [ManualOverride] INT NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase requests turned into purchase orders: the run and the request lines it took.
+CREATE TABLE [PurchaseRequestToOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequestToOrderNo] NVARCHAR(255) NULL,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [RequestTypeID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductTypeID] INT NOT NULL DEFAULT 0,
+    [ReportGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseRequestToOrderLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequestToOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseRequestLineID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [PurchaseUOMID] INT NOT NULL DEFAULT 0,
+    [CostPrice] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- Sales forecast offsets by period, daily sales totals, and the minimum sales order of a customer (group) and
+-- product (group).
+CREATE TABLE [SalesForecastOffset] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PeriodID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ForecastOffsetQty] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DailySales] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesDate] DATETIME NULL,
+    [CashAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreditAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChequeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EftposAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AccountInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AccountPayments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalGST] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExcise] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_MinSalesOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerGroupID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Multiple] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Value] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EffectiveFrom] DATETIME NULL,
+    [EffectiveTo] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- The server queue: documents (ReferenceTypeEnum an eServerQueueReferenceType) whose processing clsServerQueue runs.
+CREATE TABLE [ServerQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL,
+    [ActionEnum] INT NOT NULL DEFAULT 0,
+    [CurrentlyProcessing] INT NOT NULL DEFAULT 0,
+    [NumberAttempts] INT NOT NULL DEFAULT 0,
+    [SuspendedFlag] INT NOT NULL DEFAULT 0,
+    [LastError] NVARCHAR(255) NULL,
+    [PrinterAreaID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'APP', 'Approved', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'COM', 'Completed', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'CAN', 'Cancelled', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'APP', 'Approved', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'SRC', 'Sourced', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'COM', 'Completed', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'CAN', 'Cancelled', 5)
+GO
+-- The purchase order types that the code knows by number (NumField1 holds ePurchaseOrderType).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'SUNDRY', 'Sundry order', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'INDENT', 'Indent', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'TRANSFER', 'Stock transfer', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4)
+GO
+-- Stored statements of purchase orders: an order's lines (the caller appends ORDER BY Order_By), its batches and its extra charges.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderBatches', 'SELECT [PurchaseOrderBatchDetail].* FROM [PurchaseOrderBatchDetail] WHERE [PurchaseOrderBatchDetail].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderBatchDetail].[PurchaseOrderLineID], [PurchaseOrderBatchDetail].[ID]', '', 'Purchase order batches')
+GO
+-- Stored statement of sales order templates: a template's lines with the stock of their products (the caller appends ORDER BY Order_By).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdSalesOrderLines_Template', 'SELECT * FROM ( SELECT [SalesOrderLine_Template].[ID] , [SalesOrderLine_Template].[SalesOrderID] , [SalesOrderLine_Template].[LineNumber] , [SalesOrderLine_Template].[LineTypeID] , [SalesOrderLine_Template].[ProductID] , [SalesOrderLine_Template].[ProductUOMID] , [SalesOrderLine_Template].[QtyOrdered] , [SalesOrderLine_Template].[SOHQtyOrdered] , [SalesOrderLine_Template].[QtyShipped] , [SalesOrderLine_Template].[SOHQtyShipped] , [SalesOrderLine_Template].[BackOrderQty] , [SalesOrderLine_Template].[LineCompleted] , [SalesOrderLine_Template].[UnitCost] , 0 AS [LocalUnitPrice] , [SalesOrderLine_Template].[TaxID] , [SalesOrderLine_Template].[ExciseID] , [SalesOrderLine_Template].[ExciseUnit] , [SalesOrderLine_Template].[ExciseRate] , [SalesOrderLine_Template].[TaxRate] , [SalesOrderLine_Template].[Tax] , [SalesOrderLine_Template].[LineTotal] , [SalesOrderLine_Template].[LineExtension] , 0 AS [LocalLineExtension] , [SalesOrderLine_Template].[Comment] , [SalesOrderLine_Template].[Tint] , [SalesOrderLine_Template].[InvoiceLineID] , [SalesOrderLine_Template].[ConsolidPickingSlipID] , [SalesOrderLine_Template].[SOHQuantity] , [SalesOrderLine_Template].[DiscPercentage] , [SalesOrderLine_Template].[DiscountAmount] , [SalesOrderLine_Template].[UnitPrice] , [SalesOrderLine_Template].[DespatchDate] , [SalesOrderLine_Template].[ManualPrice] , [SalesOrderLine_Template].[CataloguePrice] , 0 AS VoucherID , SalesOrder_Template.WarehouseID AS WarehouseID , 0 AS ConsignmentID , 0 AS OrigSalesOrderLineID , CASE WHEN Product.SundryItem = 1 THEN [SalesOrderLine_Template].[ProductDesc] ELSE ISNULL(Product_ML.LongDescription, Product.LongDescription) END AS ProductDesc , [SalesOrderLine_Template].[ProductID] AS [OrigProductID] , [SalesorderLine_Template].[PromotionPriceID] , [SalesorderLine_Template].[UnitPriceDiscPerc] , [SalesOrderLine_Template].[KiloPriced] , [SalesOrderLine_Template].[TotalWeightEntered] , [SalesOrderLine_Template].[PricingEffectiveID] , [SalesOrderLine_Template].[OnCostFreight] , [SalesOrderLine_Template].[TotalWeight] , [SalesOrderLine_Template].[TotalVolume] , [SalesOrderLine_Template].[SystemPrice] , [SalesOrderLine_Template].[PromoDiscValue] , [SalesOrderLine_Template].[ManualCost] , '''' as ColorRow , 0 AS ProductCostProvisionalFlag , 0 AS NonInventory , 0 AS PurchaseOrderLineID , '''' AS PurchaseOrderNo , [Product].[KiloPriced] as ProductKiloPriced , [Product].[AlwaysPackaged] , [Product].[PackSize] , [Product].[NonInventoryItem] AS NonInventoryItem , [Product].[ProductGroupID] , [Product].[ProductStyleID] , [Product].[Code] AS [ProductCode] , [ProductUOMParam].[Code] AS [ProductUOMCode] , [TaxParam].[Code] AS [TaxCode] , [Excise].[Code] AS [ExciseCode] , [Product].[TraceabilityID] , ISNULL([Product].[SundryItem], 0) AS SundryItem , [ProductUOM].[ConversionQty] AS UOMConvQty , [SalesOrderLine_Template].[QtyOrdered] AS [OrigQtyOrdered] , [SalesOrderLine_Template].[DespatchDate] AS [OrigDespatchDate] , [SalesOrderLine_Template].[QtyShipped] AS [OrigQtyShipped] , [SalesOrderLine_Template].[UnitPrice] AS [OrigUnitPrice] , [SalesOrderLine_Template].[ManualPrice] AS [OrigManualPrice] , [SalesOrderLine_Template].[ProductUOMID] AS [OrigProductUOMID] , [SalesOrderLine_Template].[DiscPercentage] AS [OrigDiscPercentage] , CASE WHEN SalesOrder_Template.IsCreditNote = 1 THEN 0 ELSE [SalesOrderLine_Template].[SOHQuantity] END AS [OrigSOHQuantity] , WMS_ProdWH.BinLocationID , [WMS_ProdWH].[SOHQty] - [WMS_ProdWH].[CommittedQty] - [WMS_ProdWH].[MFGCommittedQty] - [WMS_ProdWH].[StocktakeQty] AS AvailQty, [WMS_ProdWH].[SOHQty] AS StockSOHQty , [WMS_ProdWH].[OnOrderQty] + [WMS_ProdWH].[MFGOnOrderQty] AS StockOnOrderQty , [WMS_ProdWH].[CommittedQty] + [WMS_ProdWH].[MFGCommittedQty] AS StockCommittedQty , [WMS_ProdWH].[StocktakeQty] , [WMS_ProdWH].[MinOrderQty] , [WMS_ProdWH].[OrderMultiple] , CAST(0 AS BigInt) AS ProdWHBatchBinID , CASE WHEN [SalesOrderLine_Template].[QtyShipped] >= 0 THEN 1 ELSE 0 END AS DebitLine , 0 AS LitreUOMID , 0 AS LitreConversionQty , CASE WHEN [SalesOrderLine_Template].[ManualPrice] = 1 THEN [SalesOrderLine_Template].[UnitPrice] * (1 + ([SalesOrderLine_Template].[TaxRate] / 100)) ELSE 0.00 END AS UnitPriceInclTax , ProductUOM.UOMID AS ParamUOMID , ProductUOM_SOH.ID AS SOHProductUOMID , [ProductUOMParam_SOH].[Code] AS [SOHProductUOMCode] , CustProd.ProductCode AS [CustProdCode] , CustProd.ProductDescription AS [CustProdDesc] , 0 AS RequiresDelivery , '''' AS RequiresDeliveryDesc FROM [SalesOrderLine_Template] LEFT JOIN [SalesOrder_Template] ON SalesOrder_Template.ID = SalesOrderLine_Template.SalesOrderID LEFT JOIN [WMS_ProdWH] ON (WMS_ProdWH.WarehouseID = SalesOrder_Template.WarehouseID AND WMS_ProdWH.ProductID = SalesOrderLine_Template.ProductID AND WMS_ProdWH.PrincipalID = -1 ) LEFT JOIN [Product] ON [Product].[ID] = [SalesOrderLine_Template].[ProductID] LEFT JOIN [Product_ML] ON ([Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% ) LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [SalesOrderLine_Template].[ProductUOMID] LEFT JOIN [Param] AS [ProductUOMParam] ON [ProductUOMParam].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [ProductUOMParam_ML] ON ([ProductUOMParam_ML].[ParamID] = [ProductUOMParam].[ID] AND [ProductUOMParam_ML].[LanguageID] = %LangID% ) LEFT JOIN [ProdAltUOM] AS [ProductUOM_SOH] ON [ProductUOM_SOH].[ProductID] = [Product].[ID] AND [ProductUOM_SOH].[UOMID] = [Product].[SOH_UOMID] LEFT JOIN [Param] AS [ProductUOMParam_SOH] ON [ProductUOMParam_SOH].[ID] = [ProductUOM_SOH].[UOMID] LEFT JOIN [Param_ML] AS [ProductUOMParam_SOH_ML] ON ([ProductUOMParam_SOH_ML].[ParamID] = [ProductUOMParam_SOH].[ID] AND [ProductUOMParam_SOH_ML].[LanguageID] = %LangID% ) LEFT JOIN [Param] AS [TaxParam] ON [TaxParam].[ID] = [SalesOrderLine_Template].[TaxID] LEFT JOIN [Param_ML] AS [TaxParam_ML] ON ([TaxParam_ML].[ParamID] = [TaxParam].[ID] AND [TaxParam_ML].[LanguageID] = %LangID% ) LEFT JOIN [Param] AS [Excise] ON [Excise].[ID] = [SalesOrderLine_Template].[ExciseID] LEFT JOIN [Param_ML] AS [Excise_ML] ON ([Excise_ML].[ParamID] = [Excise].[ID] AND [Excise_ML].[LanguageID] = %LangID% ) LEFT JOIN [WMS_CustomerProduct] AS [CustProd] ON ( [CustProd].[ProductID] = [Product].[ID] AND [CustProd].[Active] = 1 AND [CustProd].[CustomerID] = SalesOrder_Template.CustomerID ) ) AS [SalesOrderLine_Template] WHERE [SalesOrderID] = %SalesOrderID%', '[LineNumber], [ID]', 'Sales order template lines')
+GO
+-- Stored statements of purchase credits: a credit's lines, their batches and its extra charges; and a purchase order's extra charges.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditProduct', 'SELECT [PurchaseCreditLine].[ID], [PurchaseCreditLine].[LineNumber], [PurchaseCreditLine].[PurchaseCreditID], [PurchaseCreditLine].[ProductID], [PurchaseCreditLine].[ProductUOMID], [PurchaseCreditLine].[PurchaseCategoryID], [PurchaseCreditLine].[QtyCredited], [PurchaseCreditLine].[SOHQtyCredited], [PurchaseCreditLine].[QtyDespatched], [PurchaseCreditLine].[SOHQtyDespatched], [PurchaseCreditLine].[UnitCost], [PurchaseCreditLine].[LineExtendedCost], [PurchaseCreditLine].[Tax], [PurchaseCreditLine].[LineTotal], [PurchaseCreditLine].[TaxID], [PurchaseCreditLine].[Notes], [PurchaseCreditLine].[ManualPrice], [PurchaseCreditLine].[ProductID] AS [OrigProductID], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseCreditLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode] FROM [PurchaseCreditLine] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseCreditLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseCreditLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditLine].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditLine].[ID]', '', 'Purchase credit lines')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditBatches', 'SELECT [PurchaseCreditBatchDetail].*, [WMS_ProdWHBatchBin].[BinLocationID] FROM [PurchaseCreditBatchDetail] LEFT JOIN [WMS_ProdWHBatchBin] ON [WMS_ProdWHBatchBin].[ID] = [PurchaseCreditBatchDetail].[ProdWHBatchBinID] WHERE [PurchaseCreditBatchDetail].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditBatchDetail].[PurchaseCreditLineID], [PurchaseCreditBatchDetail].[ID]', '', 'Purchase credit batches')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditExtraCharge', 'SELECT [PurchaseCreditExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseCreditExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseCreditExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditExtraCharges].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditExtraCharges].[ChargePriority], [PurchaseCreditExtraCharges].[ID]', '', 'Purchase credit extra charges')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderExtraCharges', 'SELECT [PurchaseOrderExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseOrderExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseOrderExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseOrderExtraCharges].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderExtraCharges].[ChargePriority], [PurchaseOrderExtraCharges].[ID]', '', 'Purchase order extra charges')
+GO
+-- Extra charges (freight, handling, ...) that orders and credits carry, with their translations. -- shared with transport
+CREATE TABLE [ExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT -1,
+    [NonEditable] INT NOT NULL DEFAULT 0,
+    [ApplyFuelLevy] INT NOT NULL DEFAULT 0,
+    [ApplyToMinimum] INT NOT NULL DEFAULT 0,
+    [PricingCodePID] INT NOT NULL DEFAULT 0,
+    [UseCostCentreFlag] INT NOT NULL DEFAULT 0,
+    [ManualServiceFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ExtraCharge_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- Employees (the POS staff, salesmen) with their translations. -- shared with manufacturing
+CREATE TABLE [Employee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [IsCounterStaff] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [EmployeeTypeID] INT NOT NULL DEFAULT 0,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT -1,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [PricingDebtorID] INT NOT NULL DEFAULT 0,
+    [CardNumber] NVARCHAR(255) NULL,
+    [MaxDiscount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DefaultWarehouseID] INT NOT NULL DEFAULT 0,
+    [DefaultDepotID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Employee_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL
+)
+GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
 -- ==== End of the schema ====
