@@ -4888,7 +4888,21 @@ CREATE TABLE [FMS_CreditorYearlyMovement] (
 )
 GO
 -- ==== The stand-in's part: procedures the whole product shares (LogCriticalError, ...) ====
--- (issue 12 writes here)
+-- Functions and procedures: each CREATE FUNCTION or CREATE PROCEDURE is a batch of its own. A function is
+-- scalar (RETURNS type AS BEGIN ... RETURN expr END) or inline table-valued (RETURNS TABLE AS RETURN
+-- (SELECT ...)); no multi-statement table functions (RETURNS @t TABLE). A body takes its parameters as
+-- variables and keeps to the T-SQL that the SQL Server stand-in runs too: DECLARE (also @t TABLE (...)),
+-- SET @v = ..., SELECT @v = ... FROM ..., IF ... ELSE with BEGIN ... END, INSERT / UPDATE / DELETE / SELECT,
+-- EXEC, RAISERROR and RETURN; no WHILE, cursors, TRY ... CATCH or transactions of its own. A SELECT @v = ...
+-- over several rows takes them in the order the database reads them, whatever its ORDER BY.
+-- A GetSQL_* builder that fails returns EXEC LogCriticalError 'Method' in place of its statement: running it
+-- fails with an error that names the method, which the connector keeps for GetErrorException.
+CREATE PROCEDURE [dbo].[LogCriticalError] @MethodName NVARCHAR(255)
+AS
+BEGIN
+    RAISERROR('The SQL statement of %s could not be built.', 16, 1, @MethodName)
+END
+GO
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
 -- (issue 13 writes here)
 -- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====

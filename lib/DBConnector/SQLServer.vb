@@ -289,11 +289,12 @@ Public Class SQLServer
 
     ''' <summary>
     ''' Runs the query (inside the open transaction, if any) and returns its result sets, or
-    ''' Nothing when it fails.
+    ''' Nothing when it fails. hshParameters passes values as ExecSQL does.
     ''' </summary>
-    Public Function GetDataSet(ByVal sSQL As String) As DataSet Implements iDatabaseInterface.GetDataSet
+    Public Function GetDataSet(ByVal sSQL As String, Optional ByVal hshParameters As Hashtable = Nothing) As DataSet Implements iDatabaseInterface.GetDataSet
         Try
             Using cmdCommand As DbCommand = NewCommand(sSQL)
+                AddParameters(cmdCommand, hshParameters, Nothing, Nothing)
                 Using dadAdapter As DbDataAdapter = _fctFactory.CreateDataAdapter()
                     dadAdapter.SelectCommand = cmdCommand
                     Dim dtsResult As New DataSet
@@ -310,8 +311,8 @@ Public Class SQLServer
     ''' <summary>
     ''' The first result set of the query, or Nothing when it fails.
     ''' </summary>
-    Public Function GetDataTable(ByVal sSQL As String) As DataTable Implements iDatabaseInterface.GetDataTable
-        Dim dtsResult As DataSet = GetDataSet(sSQL)
+    Public Function GetDataTable(ByVal sSQL As String, Optional ByVal hshParameters As Hashtable = Nothing) As DataTable Implements iDatabaseInterface.GetDataTable
+        Dim dtsResult As DataSet = GetDataSet(sSQL, hshParameters)
         If dtsResult Is Nothing OrElse dtsResult.Tables.Count = 0 Then Return Nothing
         ' The table is taken out of its data set, so callers can add it to a data set of their own.
         Dim dtaResult As DataTable = dtsResult.Tables(0)
@@ -320,12 +321,13 @@ Public Class SQLServer
     End Function
 
     ''' <summary>
-    ''' A view of the first result set of the query, or Nothing when it fails.
+    ''' A view of the first result set of the query, or Nothing when it fails. Its table stays in
+    ''' its data set: callers read dtvView.Table.DataSet.
     ''' </summary>
-    Public Function GetDataView(ByVal sSQL As String) As DataView Implements iDatabaseInterface.GetDataView
-        Dim dtaResult As DataTable = GetDataTable(sSQL)
-        If dtaResult Is Nothing Then Return Nothing
-        Return New DataView(dtaResult)
+    Public Function GetDataView(ByVal sSQL As String, Optional ByVal hshParameters As Hashtable = Nothing) As DataView Implements iDatabaseInterface.GetDataView
+        Dim dtsResult As DataSet = GetDataSet(sSQL, hshParameters)
+        If dtsResult Is Nothing OrElse dtsResult.Tables.Count = 0 Then Return Nothing
+        Return New DataView(dtsResult.Tables(0))
     End Function
 
     ''' <summary>
@@ -388,24 +390,7 @@ Public Class SQLServer
         Try
             CheckSafety(sSQL)
             Using cmdCommand As DbCommand = NewCommand(sSQL)
-                If hshParameters IsNot Nothing Then
-                    Dim iParameter As Integer = 0
-                    For Each dePair As DictionaryEntry In hshParameters
-                        Dim sPlaceholder As String = CStr(dePair.Key)
-                        Dim sName As String = sPlaceholder
-                        If Not sPlaceholder.StartsWith("@") Then
-                            sName = "@prm" & iParameter
-                            cmdCommand.CommandText = ReplacePlaceholder(cmdCommand.CommandText, sPlaceholder, sName)
-                        End If
-                        Dim prmParameter As DbParameter = cmdCommand.CreateParameter()
-                        prmParameter.ParameterName = sName
-                        prmParameter.Value = If(dePair.Value, DBNull.Value)
-                        If eDbType.HasValue Then prmParameter.DbType = eDbType.Value
-                        If eOleDbType.HasValue AndAlso TypeOf prmParameter Is OleDb.OleDbParameter Then CType(prmParameter, OleDb.OleDbParameter).OleDbType = eOleDbType.Value
-                        cmdCommand.Parameters.Add(prmParameter)
-                        iParameter += 1
-                    Next
-                End If
+                AddParameters(cmdCommand, hshParameters, eDbType, eOleDbType)
                 _lRecordsAffected = cmdCommand.ExecuteNonQuery()
             End Using
             Return True
@@ -414,6 +399,30 @@ Public Class SQLServer
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' Each key of hshParameters is the placeholder written in the SQL ("?" or a name such as
+    ''' "@Image"), and its value is passed as a parameter in that place.
+    ''' </summary>
+    Private Shared Sub AddParameters(ByVal cmdCommand As DbCommand, ByVal hshParameters As Hashtable, ByVal eDbType As DbType?, ByVal eOleDbType As OleDb.OleDbType?)
+        If hshParameters Is Nothing Then Exit Sub
+        Dim iParameter As Integer = 0
+        For Each dePair As DictionaryEntry In hshParameters
+            Dim sPlaceholder As String = CStr(dePair.Key)
+            Dim sName As String = sPlaceholder
+            If Not sPlaceholder.StartsWith("@") Then
+                sName = "@prm" & iParameter
+                cmdCommand.CommandText = ReplacePlaceholder(cmdCommand.CommandText, sPlaceholder, sName)
+            End If
+            Dim prmParameter As DbParameter = cmdCommand.CreateParameter()
+            prmParameter.ParameterName = sName
+            prmParameter.Value = If(dePair.Value, DBNull.Value)
+            If eDbType.HasValue Then prmParameter.DbType = eDbType.Value
+            If eOleDbType.HasValue AndAlso TypeOf prmParameter Is OleDb.OleDbParameter Then CType(prmParameter, OleDb.OleDbParameter).OleDbType = eOleDbType.Value
+            cmdCommand.Parameters.Add(prmParameter)
+            iParameter += 1
+        Next
+    End Sub
 
     ' Puts sName where sPlaceholder stands in the SQL, leaving string literals and [identifiers] alone.
     Private Shared Function ReplacePlaceholder(ByVal sSQL As String, ByVal sPlaceholder As String, ByVal sName As String) As String

@@ -13,9 +13,9 @@ Public Interface iDatabaseInterface
     Function GetSQL_MLField(ByVal sFieldName As String, ByVal sDefaultTable As String, ByVal sMLTable As String, Optional ByVal sFieldAlias As String = "") As String
 
     ' --- reading
-    Function GetDataSet(ByVal sSQL As String) As DataSet
-    Function GetDataTable(ByVal sSQL As String) As DataTable
-    Function GetDataView(ByVal sSQL As String) As DataView
+    Function GetDataSet(ByVal sSQL As String, Optional ByVal hshParameters As Hashtable = Nothing) As DataSet
+    Function GetDataTable(ByVal sSQL As String, Optional ByVal hshParameters As Hashtable = Nothing) As DataTable
+    Function GetDataView(ByVal sSQL As String, Optional ByVal hshParameters As Hashtable = Nothing) As DataView
     Function DatasetIsEmpty(ByVal dtsDataSet As DataSet) As TrueFalseErrorType
 
     ' --- writing

@@ -1,13 +1,15 @@
-' Stands in for System.Data.SqlClient.SqlCommand: runs a T-SQL batch on SQLite. A single statement goes
-' to SQLite as it is rewritten and its reader is passed through; a batch of several (DECLARE, SET @v = ...,
-' INSERT, SELECT ..., IF ... ELSE ...) runs statement by statement, with the T-SQL variables handed to SQLite
-' as parameters, and SQLite answering each IF's condition.
+' Stands in for System.Data.SqlClient.SqlCommand: runs a T-SQL batch on SQLite, statement by statement
+' (DECLARE, SET @v = ..., INSERT, SELECT ..., IF ... ELSE ...), with the T-SQL variables handed to SQLite
+' as parameters, and SQLite answering each IF's condition; the rows of each SELECT are a table of the result. EXEC of a procedure of the database runs its
+' body (TSqlRoutines) in the batch, and CallFunction runs a scalar function's body for TSQL_CALL.
 
 Public Class StandInCommand
     Inherits DbCommand
 
     Private _cnnConnection As StandInConnection
     Private _trnTransaction As StandInTransaction
+    ' A function's body, run by TSQL_CALL, has the shared database and no connection object.
+    Private _dbDirect As StandInDatabase
     Private ReadOnly _prmParameters As New StandInParameterCollection
 
     Public Overrides Property CommandText As String = ""
@@ -54,32 +56,49 @@ Public Class StandInCommand
         ' As SqlCommand, a command with no text is refused.
         If String.IsNullOrEmpty(CommandText) Then Throw New InvalidOperationException("ExecuteNonQuery: CommandText property has not been initialized")
         Dim iAffected As Integer
-        RunBatch(TSqlBatch.Parse(CommandText), iAffected)
+        RunBatch(ParseText(), iAffected)
         Return iAffected
     End Function
 
     Public Overrides Function ExecuteScalar() As Object
-        Dim ds As DataSet = RunBatch(TSqlBatch.Parse(CommandText), 0)
+        Dim ds As DataSet = RunBatch(ParseText(), 0)
         If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then Return ds.Tables(0).Rows(0)(0)
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' The rows are read whole and the SQLite command disposed before they are handed on: a SQLite statement
+    ''' left to the garbage collector is finalized on another thread, which may wait for this connection while
+    ''' a database function (TSQL_CALL) runs on it, and so deadlock.
+    ''' </summary>
     Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
-        Dim lstStatements = TSqlBatch.Parse(CommandText)
-        If lstStatements.Count = 1 AndAlso lstStatements(0).Kind = StatementKind.Sql Then
-            Return NewSqliteCommand(lstStatements(0).Sql, Nothing).ExecuteReader(behavior)
-        End If
-        Dim ds As DataSet = RunBatch(lstStatements, 0)
+        Dim ds As DataSet = RunBatch(ParseText(), 0)
         If (behavior And CommandBehavior.CloseConnection) <> 0 Then _cnnConnection.Close()
         Return ds.CreateDataReader()
     End Function
 
+    ''' <summary>The SQLite database the command runs on.</summary>
+    Private ReadOnly Property Database As StandInDatabase
+        Get
+            If _dbDirect IsNot Nothing Then Return _dbDirect
+            If _cnnConnection Is Nothing Then Throw New InvalidOperationException("The command has no connection.")
+            If _cnnConnection.Shared_ Is Nothing Then Throw New InvalidOperationException("The connection is not open.")
+            Return _cnnConnection.Shared_
+        End Get
+    End Property
+
+    Private Function ParseText() As List(Of TSqlStatement)
+        Return TSqlBatch.Parse(CommandText, AddressOf Database.RoutineDefinition)
+    End Function
+
     Private Function NewSqliteCommand(sSql As String, dicVariables As Dictionary(Of String, Object)) As SqliteCommand
-        If _cnnConnection Is Nothing Then Throw New InvalidOperationException("The command has no connection.")
-        Dim cmd As SqliteCommand = _cnnConnection.Inner.CreateCommand()
+        Dim db As StandInDatabase = Database
+        Dim cmd As SqliteCommand = db.Sqlite.CreateCommand()
         cmd.CommandText = sSql
         cmd.CommandTimeout = CommandTimeout
-        If _trnTransaction IsNot Nothing Then cmd.Transaction = _trnTransaction.Inner
+        If _trnTransaction IsNot Nothing AndAlso _trnTransaction.Inner IsNot Nothing Then cmd.Transaction = _trnTransaction.Inner
+        ' TSQL_SETVAR and TSQL_GETVAR work on the variables of the statement that runs.
+        db.Variables = If(dicVariables, NewVariables())
         For Each prm As StandInParameter In _prmParameters
             Dim prmSqlite As New SqliteParameter(prm.SqliteName, If(prm.Value, DBNull.Value))
             If prm.DbTypeSet Then prmSqlite.DbType = prm.DbType
@@ -96,13 +115,24 @@ Public Class StandInCommand
     ''' <summary>Runs each statement in turn; the rows of each SELECT become a table of the result.</summary>
     Private Function RunBatch(lstStatements As List(Of TSqlStatement), ByRef iAffected As Integer) As DataSet
         Dim ds As New DataSet
-        Dim dicVariables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         iAffected = -1
-        RunStatements(lstStatements, ds, dicVariables, iAffected)
+        RunStatements(lstStatements, ds, NewVariables(), iAffected, Nothing)
         Return ds
     End Function
 
-    Private Sub RunStatements(lstStatements As List(Of TSqlStatement), ds As DataSet, dicVariables As Dictionary(Of String, Object), ByRef iAffected As Integer)
+    Private Shared Function NewVariables() As Dictionary(Of String, Object)
+        Return New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>The value of a SQLite expression, with the batch's variables.</summary>
+    Private Function Evaluate(sExpression As String, dicVariables As Dictionary(Of String, Object)) As Object
+        Using cmd = NewSqliteCommand("SELECT " & sExpression, dicVariables)
+            Return If(cmd.ExecuteScalar(), DBNull.Value)
+        End Using
+    End Function
+
+    ''' <summary>Runs the statements; True when a RETURN ended them, with its value in oReturn.</summary>
+    Private Function RunStatements(lstStatements As List(Of TSqlStatement), ds As DataSet, dicVariables As Dictionary(Of String, Object), ByRef iAffected As Integer, ByRef oReturn As Object) As Boolean
         For Each st In lstStatements
             Select Case st.Kind
                 Case StatementKind.DeclareVariables, StatementKind.SetVariable
@@ -131,10 +161,107 @@ Public Class StandInCommand
                     Using cmd = NewSqliteCommand(st.Sql, dicVariables)
                         oHolds = cmd.ExecuteScalar()
                     End Using
-                    RunStatements(If(Convert.ToInt64(oHolds) = 1, st.ThenPart, st.ElsePart), ds, dicVariables, iAffected)
+                    If RunStatements(If(Convert.ToInt64(oHolds) = 1, st.ThenPart, st.ElsePart), ds, dicVariables, iAffected, oReturn) Then Return True
+                Case StatementKind.SelectVariables
+                    ' Every row is read, so that each sets the variables in turn.
+                    Using cmd = NewSqliteCommand(st.Sql, dicVariables)
+                        Using rdr = cmd.ExecuteReader()
+                            While rdr.Read()
+                            End While
+                        End Using
+                    End Using
+                Case StatementKind.Exec
+                    RunProcedure(st, ds, dicVariables, iAffected)
+                Case StatementKind.Return
+                    If st.Sql IsNot Nothing Then
+                        Using cmd = NewSqliteCommand(st.Sql, dicVariables)
+                            oReturn = If(cmd.ExecuteScalar(), DBNull.Value)
+                        End Using
+                    End If
+                    Return True
             End Select
         Next
+        Return False
+    End Function
+
+    Private Shared Function FindRoutine(db As StandInDatabase, sName As String) As TSqlRoutine
+        Dim sDefinition As String = db.RoutineDefinition(sName)
+        If sDefinition Is Nothing Then Throw New InvalidOperationException("Could not find stored procedure or function '" & sName & "'.")
+        Return TSqlRoutines.ReadRoutine(sDefinition)
+    End Function
+
+    ''' <summary>
+    ''' EXEC P args: the procedure's body runs in this batch (its SELECTs give result sets), with its
+    ''' parameters as variables: from the arguments by position or name, else their defaults.
+    ''' </summary>
+    Private Sub RunProcedure(st As TSqlStatement, ds As DataSet, dicVariables As Dictionary(Of String, Object), ByRef iAffected As Integer)
+        Dim rtn = FindRoutine(Database, st.Routine)
+        If Not rtn.IsProcedure Then Throw New InvalidOperationException("'" & st.Routine & "' is not a procedure.")
+        Dim dicProcedure = NewVariables()
+        Dim iPosition As Integer = 0
+        For Each arg In st.Arguments
+            Dim k As Integer = iPosition
+            If arg.Name Is Nothing Then
+                iPosition += 1
+            Else
+                k = rtn.Parameters.FindIndex(Function(p) String.Equals(p.Name, arg.Name, StringComparison.OrdinalIgnoreCase))
+                If k < 0 Then Throw New InvalidOperationException(arg.Name & " is not a parameter for procedure " & rtn.Name & ".")
+            End If
+            If k >= rtn.Parameters.Count Then Throw New InvalidOperationException("Procedure or function " & rtn.Name & " has too many arguments specified.")
+            If Not arg.IsDefault Then dicProcedure(rtn.Parameters(k).Name) = Evaluate(arg.Sql, dicVariables)
+        Next
+        For Each prm In rtn.Parameters
+            If dicProcedure.ContainsKey(prm.Name) Then Continue For
+            If prm.DefaultValue Is Nothing Then Throw New InvalidOperationException("Procedure or function '" & rtn.Name & "' expects parameter '" & prm.Name & "', which was not supplied.")
+            dicProcedure(prm.Name) = Evaluate(TSqlBatch.Rewrite(prm.DefaultValue), dicProcedure)
+        Next
+        Dim cmdBody As New StandInCommand With {._cnnConnection = _cnnConnection, ._trnTransaction = _trnTransaction, ._dbDirect = _dbDirect}
+        cmdBody.RunStatements(TSqlBatch.Parse(rtn.Body, AddressOf Database.RoutineDefinition), ds, dicProcedure, iAffected, Nothing)
+        ' An OUTPUT argument (a variable of the caller) takes the parameter's last value.
+        iPosition = 0
+        For Each arg In st.Arguments
+            Dim sParameter As String = If(arg.Name, If(iPosition < rtn.Parameters.Count, rtn.Parameters(iPosition).Name, Nothing))
+            If arg.Name Is Nothing Then iPosition += 1
+            If arg.IsOutput AndAlso sParameter IsNot Nothing Then dicVariables(arg.Sql.Trim()) = dicProcedure(sParameter)
+        Next
     End Sub
+
+    ''' <summary>The rows of an inline table function of the database for the arguments (for TSQL_TABLE).</summary>
+    Friend Shared Function CallTableFunction(db As StandInDatabase, sName As String, aoArguments As Object()) As DataTable
+        Dim rtn = FindRoutine(db, sName)
+        If Not rtn.IsTableFunction Then Throw New InvalidOperationException("'" & sName & "' is not a table function.")
+        Dim ds As New DataSet
+        RunFunction(db, rtn, aoArguments, ds)
+        Return ds.Tables(0)
+    End Function
+
+    ''' <summary>Runs a function's body (its SELECT, or its statements) on the database with the arguments as its parameters.</summary>
+    Private Shared Function RunFunction(db As StandInDatabase, rtn As TSqlRoutine, aoArguments As Object(), ds As DataSet) As Object
+        If aoArguments.Length <> rtn.Parameters.Count Then Throw New InvalidOperationException("An insufficient number of arguments were supplied for the procedure or function " & rtn.Name & ".")
+        Dim dicFunction = NewVariables()
+        For k As Integer = 0 To aoArguments.Length - 1
+            dicFunction(rtn.Parameters(k).Name) = If(aoArguments(k), DBNull.Value)
+        Next
+        Dim dicCaller = db.Variables
+        Try
+            Dim oReturn As Object = DBNull.Value
+            Dim cmdBody As New StandInCommand With {._dbDirect = db}
+            cmdBody.RunStatements(TSqlBatch.Parse(rtn.Body, AddressOf db.RoutineDefinition), ds, dicFunction, 0, oReturn)
+            Return oReturn
+        Finally
+            db.Variables = dicCaller
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' A scalar function of the database called with the arguments (for TSQL_CALL): its body runs on the
+    ''' database's connection with the parameters as variables; its RETURN value, as the RETURNS type.
+    ''' </summary>
+    Friend Shared Function CallFunction(db As StandInDatabase, sName As String, aoArguments As Object()) As Object
+        Dim rtn = FindRoutine(db, sName)
+        If rtn.IsProcedure OrElse rtn.IsTableFunction Then Throw New InvalidOperationException("'" & sName & "' is not a scalar function.")
+        Return New TSqlConvert().Invoke({rtn.ReturnType, RunFunction(db, rtn, aoArguments, New DataSet)})
+    End Function
 
     Private Shared Function ReadTable(rdr As SqliteDataReader, sName As String) As DataTable
         Dim tbl As New DataTable(sName)

@@ -1,5 +1,9 @@
 ' Stands in for System.Data.SqlClient.SqlConnection: a connection to a SQL Server database, here the
 ' SQLite file named by the connection string's "Initial Catalog" (Data Source, user and password are ignored).
+' SQL Server locks rows, so a second connection may write while the first holds a transaction (as
+' DBConnector's Clone does); SQLite locks the whole file. So the connections of this process to one
+' file share one SQLite connection (StandInDatabase): a transaction begun while another is open on the
+' file is a SAVEPOINT inside it, and every connection sees and writes the same data.
 
 Public Class StandInConnection
     Inherits DbConnection
@@ -7,13 +11,28 @@ Public Class StandInConnection
     Private _sConnectionString As String = ""
     Private _sDataSource As String = ""
     Private _sDatabase As String = ""
-    Friend ReadOnly Inner As New SqliteConnection
+    Private _dbShared As StandInDatabase
 
     Shared Sub New()
-        For Each typ In {GetType(TSqlGetDate), GetType(TSqlSysDateTimeOffset), GetType(TSqlLen), GetType(TSqlDateAdd), GetType(TSqlDateDiff), GetType(TSqlConvert), GetType(TSqlRight), GetType(TSqlRegexp), GetType(TSqlRaisError)}
+        For Each typ In {GetType(TSqlGetDate), GetType(TSqlSysDateTimeOffset), GetType(TSqlLen), GetType(TSqlDateAdd), GetType(TSqlDateDiff), GetType(TSqlConvert), GetType(TSqlRight), GetType(TSqlRegexp), GetType(TSqlRaisError),
+                         GetType(TSqlCall), GetType(TSqlTable), GetType(TSqlVarSet), GetType(TSqlVarGet), GetType(TSqlAdd)}
             SqliteFunction.RegisterFunction(typ)
         Next
     End Sub
+
+    ''' <summary>The shared SQLite connection to the file, while this connection is open.</summary>
+    Friend ReadOnly Property Shared_ As StandInDatabase
+        Get
+            Return _dbShared
+        End Get
+    End Property
+
+    Friend ReadOnly Property Inner As SqliteConnection
+        Get
+            If _dbShared Is Nothing Then Throw New InvalidOperationException("The connection is not open.")
+            Return _dbShared.Sqlite
+        End Get
+    End Property
 
     Public Overrides Property ConnectionString As String
         Get
@@ -24,8 +43,6 @@ Public Class StandInConnection
             Dim csb As New DbConnectionStringBuilder With {.ConnectionString = _sConnectionString}
             _sDataSource = Setting(csb, "Data Source", "Server")
             _sDatabase = Setting(csb, "Initial Catalog", "Database")
-            ' GUIDs as text, so that they compare with the quoted GUIDs in the given SQL.
-            Inner.ConnectionString = "Data Source=" & _sDatabase & ";Version=3;BinaryGUID=False;Default Timeout=30"
         End Set
     End Property
 
@@ -56,26 +73,31 @@ Public Class StandInConnection
 
     Public Overrides ReadOnly Property State As ConnectionState
         Get
-            Return Inner.State
+            Return If(_dbShared Is Nothing, ConnectionState.Closed, ConnectionState.Open)
         End Get
     End Property
 
     Public Overrides Sub ChangeDatabase(databaseName As String)
+        Dim bOpen As Boolean = _dbShared IsNot Nothing
+        Close()
         _sDatabase = databaseName
-        If Inner.State = ConnectionState.Open Then Inner.ChangeDatabase(databaseName)
+        If bOpen Then Open()
     End Sub
 
     Public Overrides Sub Open()
         If _sDatabase = "" Then Throw New InvalidOperationException("The connection string names no Initial Catalog (the SQLite file).")
-        Inner.Open()
+        If _dbShared IsNot Nothing Then Throw New InvalidOperationException("The connection is already open.")
+        _dbShared = StandInDatabase.Open(_sDatabase)
     End Sub
 
     Public Overrides Sub Close()
-        Inner.Close()
+        If _dbShared Is Nothing Then Exit Sub
+        _dbShared.Release()
+        _dbShared = Nothing
     End Sub
 
     Protected Overrides Function BeginDbTransaction(isolationLevel As IsolationLevel) As DbTransaction
-        Return New StandInTransaction(Me, Inner.BeginTransaction())
+        Return New StandInTransaction(Me)
     End Function
 
     Protected Overrides Function CreateDbCommand() As DbCommand
@@ -83,7 +105,87 @@ Public Class StandInConnection
     End Function
 
     Protected Overrides Sub Dispose(disposing As Boolean)
-        If disposing Then Inner.Dispose()
+        If disposing Then Close()
         MyBase.Dispose(disposing)
+    End Sub
+End Class
+
+''' <summary>
+''' One SQLite connection to a database file, shared by every StandInConnection of the process that is
+''' open on that file, and closed when the last of them closes. It keeps the variables of the statement
+''' running on it, for the SQLite functions that read and set T-SQL variables inside a statement.
+''' </summary>
+Friend Class StandInDatabase
+    Private Shared ReadOnly _dicOpen As New Dictionary(Of String, StandInDatabase)(StringComparer.Ordinal)
+    ''' <summary>The database whose SQLite connection is opening: its SQLite functions take it as their owner.</summary>
+    <ThreadStatic> Friend Shared Opening As StandInDatabase
+
+    Friend ReadOnly Sqlite As New SqliteConnection
+    Private ReadOnly _sKey As String
+    Private _iOpenCount As Integer
+    ''' <summary>Open transactions (the first BEGIN, then savepoints), innermost last.</summary>
+    Friend ReadOnly Transactions As New List(Of StandInTransaction)
+    ''' <summary>The T-SQL variables of the statement that runs now (TSqlVarSet and TSqlVarGet use them).</summary>
+    Friend Variables As Dictionary(Of String, Object)
+    Private _iSavepoint As Integer
+
+    Private Sub New(sFile As String)
+        _sKey = sFile
+        ' GUIDs as text, so that they compare with the quoted GUIDs in the given SQL.
+        Sqlite.ConnectionString = "Data Source=" & sFile & ";Version=3;BinaryGUID=False;Default Timeout=30"
+    End Sub
+
+    Friend Shared Function Open(sFile As String) As StandInDatabase
+        Dim sKey As String = IO.Path.GetFullPath(sFile)
+        SyncLock _dicOpen
+            Dim db As StandInDatabase = Nothing
+            If Not _dicOpen.TryGetValue(sKey, db) Then
+                db = New StandInDatabase(sFile)
+                Opening = db
+                Try
+                    db.Sqlite.Open()
+                Finally
+                    Opening = Nothing
+                End Try
+                _dicOpen(sKey) = db
+            End If
+            db._iOpenCount += 1
+            Return db
+        End SyncLock
+    End Function
+
+    Friend Sub Release()
+        SyncLock _dicOpen
+            _iOpenCount -= 1
+            If _iOpenCount > 0 Then Exit Sub
+            _dicOpen.Remove(IO.Path.GetFullPath(_sKey))
+            Sqlite.Dispose()
+        End SyncLock
+    End Sub
+
+    Friend Function NextSavepoint() As String
+        _iSavepoint += 1
+        Return "standin_" & _iSavepoint
+    End Function
+
+    ''' <summary>The text of the function or procedure sName kept in [StandIn_Routines], or Nothing.</summary>
+    Friend Function RoutineDefinition(sName As String) As String
+        Using cmd = Sqlite.CreateCommand()
+            cmd.CommandText = "SELECT COUNT(*) FROM sqlite_master WHERE type = 'table' AND name = '" & TSqlRoutines.RoutineTable & "'"
+            If Convert.ToInt64(cmd.ExecuteScalar()) = 0 Then Return Nothing
+            cmd.CommandText = "SELECT [Definition] FROM [" & TSqlRoutines.RoutineTable & "] WHERE [Name] = @Name"
+            cmd.Parameters.Add(New SqliteParameter("@Name", sName))
+            Dim oDefinition As Object = cmd.ExecuteScalar()
+            If oDefinition Is Nothing OrElse TypeOf oDefinition Is DBNull Then Return Nothing
+            Return CStr(oDefinition)
+        End Using
+    End Function
+
+    ''' <summary>Runs one statement with no result on the shared connection.</summary>
+    Friend Sub Run(sSql As String)
+        Using cmd = Sqlite.CreateCommand()
+            cmd.CommandText = sSql
+            cmd.ExecuteNonQuery()
+        End Using
     End Sub
 End Class

@@ -41,6 +41,12 @@ Friend Enum StatementKind
     SetVariable
     Ignore
     IfElse
+    ''' <summary>EXEC of a procedure of the database (Routine, Arguments).</summary>
+    Exec
+    ''' <summary>SELECT @v = ...: runs for its assignments, giving no result set.</summary>
+    SelectVariables
+    ''' <summary>RETURN [expr]: ends the body (Sql gives the value, or is Nothing).</summary>
+    [Return]
 End Enum
 
 ''' <summary>One statement of a batch: SQL for SQLite, or a variable step the command does itself.</summary>
@@ -52,12 +58,15 @@ Friend Class TSqlStatement
     ''' <summary>For IF: the statements run when the condition (Sql, a SELECT giving 1 or 0) holds, and the others.</summary>
     Public ThenPart As New List(Of TSqlStatement)
     Public ElsePart As New List(Of TSqlStatement)
+    ''' <summary>For EXEC: the procedure's name and the arguments given.</summary>
+    Public Routine As String
+    Public Arguments As New List(Of TSqlArgument)
 End Class
 
 Friend Module TSqlBatch
 
     Private ReadOnly _StatementWords As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "EXEC", "EXECUTE",
-                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH"}
+                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH", "RETURN", "RAISERROR"}
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
     Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
     Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
@@ -65,10 +74,21 @@ Friend Module TSqlBatch
     Private ReadOnly _SystemVariables As String() = {"IDENTITY", "ROWCOUNT", "ERROR", "TRANCOUNT", "VERSION", "SERVERNAME", "SPID",
                                                      "FETCH_STATUS", "DATEFIRST", "LANGUAGE", "LANGID", "NESTLEVEL", "PROCID", "DBTS"}
 
-    ''' <summary>Reads a T-SQL batch into the statements to run, each rewritten for SQLite.</summary>
-    Public Function Parse(sBatch As String) As List(Of TSqlStatement)
+    ''' <summary>
+    ''' Reads a T-SQL batch into the statements to run, each rewritten for SQLite. A batch that creates a
+    ''' function or procedure keeps its text (TSqlRoutines); fnDefinition, where given, finds a routine's
+    ''' definition by name, so that the table functions the batch names are read into it.
+    ''' </summary>
+    Public Function Parse(sBatch As String, Optional fnDefinition As Func(Of String, String) = Nothing) As List(Of TSqlStatement)
+        Return Parse(Tokenize(sBatch), fnDefinition)
+    End Function
+
+    Public Function Parse(lstTokens As List(Of Token), fnDefinition As Func(Of String, String)) As List(Of TSqlStatement)
+        Dim lstDefine = TSqlRoutines.DefinitionStatements(lstTokens)
+        If lstDefine IsNot Nothing Then Return lstDefine
+        If fnDefinition IsNot Nothing Then lstTokens = TSqlRoutines.ExpandTableFunctions(lstTokens, fnDefinition)
         Dim i As Integer = 0
-        Return ParseBlock(Tokenize(sBatch), i, False)
+        Return ParseBlock(lstTokens, i, False)
     End Function
 
     ''' <summary>
@@ -91,6 +111,14 @@ Friend Module TSqlBatch
                 If bInBlock AndAlso tok.IsWord("END") Then
                     i += 1
                     Exit While
+                End If
+                ' BEGIN ... END on its own groups statements only.
+                Dim iAfter = NextSignificant(lst, i)
+                If tok.IsWord("BEGIN") AndAlso (iAfter < 0 OrElse Not lst(iAfter).IsWord("TRAN", "TRANSACTION", "TRY", "CATCH", "DISTRIBUTED")) Then
+                    AddStatements(lstResult, lstPlain)
+                    i += 1
+                    lstResult.AddRange(ParseBlock(lst, i, True))
+                    Continue While
                 End If
             End If
             If tok.IsSymbol("(") Then iDepth += 1
@@ -276,7 +304,7 @@ Friend Module TSqlBatch
                         If sFirst = "UPDATE" AndAlso Not bSeenSet Then bNew = False
                     Case "UPDATE", "DELETE", "INSERT"
                         If sFirst = "WITH" AndAlso Not bSeenSelect Then bNew = False
-                        If tokPrev IsNot Nothing AndAlso tokPrev.IsWord("ON") Then bNew = False
+                        If tokPrev IsNot Nothing AndAlso tokPrev.IsWord("ON") AndAlso sFirst <> "SET" Then bNew = False
                     Case "EXEC", "EXECUTE"
                         If sFirst = "INSERT" Then bNew = False
                     Case "WITH"
@@ -313,14 +341,14 @@ Friend Module TSqlBatch
         Return iAfter >= 0 AndAlso (lstTokens(iAfter).IsWord("AS") OrElse lstTokens(iAfter).IsSymbol("("))
     End Function
 
-    Private Function NextSignificant(lst As List(Of Token), i As Integer) As Integer
+    Friend Function NextSignificant(lst As List(Of Token), i As Integer) As Integer
         For j As Integer = i + 1 To lst.Count - 1
             If lst(j).Kind <> TokenKind.Space Then Return j
         Next
         Return -1
     End Function
 
-    Private Function PrevSignificant(lst As List(Of Token), i As Integer) As Integer
+    Friend Function PrevSignificant(lst As List(Of Token), i As Integer) As Integer
         For j As Integer = i - 1 To 0 Step -1
             If lst(j).Kind <> TokenKind.Space Then Return j
         Next
@@ -328,7 +356,7 @@ Friend Module TSqlBatch
     End Function
 
     ''' <summary>Index of the ")" that closes the "(" at iOpen.</summary>
-    Private Function MatchingParen(lst As List(Of Token), iOpen As Integer) As Integer
+    Friend Function MatchingParen(lst As List(Of Token), iOpen As Integer) As Integer
         Dim iDepth As Integer = 0
         For j As Integer = iOpen To lst.Count - 1
             If lst(j).IsSymbol("(") Then iDepth += 1
@@ -340,7 +368,7 @@ Friend Module TSqlBatch
         Return lst.Count - 1
     End Function
 
-    Private Function Join(lst As List(Of Token), iFrom As Integer, iTo As Integer) As String
+    Friend Function Join(lst As List(Of Token), iFrom As Integer, iTo As Integer) As String
         Dim sb As New Text.StringBuilder
         For j As Integer = iFrom To iTo
             sb.Append(lst(j).Text)
@@ -377,6 +405,28 @@ Friend Module TSqlBatch
                 st.Kind = StatementKind.IfElse
                 st.Sql = "SELECT 1"
                 st.ThenPart = Parse(sText.Substring(1, sText.Length - 2).Replace("''", "'"))
+                Return st
+            End If
+        End If
+
+        If tokFirst.IsWord("EXEC", "EXECUTE") Then Return TSqlRoutines.ExecStatement(lstTokens, iFirst)
+
+        If tokFirst.IsWord("DROP") Then
+            Dim stDrop = TSqlRoutines.DropStatement(lstTokens, iFirst)
+            If stDrop IsNot Nothing Then Return stDrop
+        End If
+
+        If tokFirst.IsWord("RETURN") Then
+            st.Kind = StatementKind.Return
+            If NextSignificant(lstTokens, iFirst) >= 0 Then st.Sql = "SELECT " & Rewrite(lstTokens.GetRange(iFirst + 1, lstTokens.Count - iFirst - 1))
+            Return st
+        End If
+
+        If tokFirst.IsWord("SELECT") Then
+            Dim iItem = FirstSelectItem(lstTokens, iFirst)
+            If iItem >= 0 AndAlso lstTokens(iItem).Text.StartsWith("@") AndAlso NextSignificant(lstTokens, iItem) >= 0 AndAlso lstTokens(NextSignificant(lstTokens, iItem)).IsSymbol("=") Then
+                st.Kind = StatementKind.SelectVariables
+                st.Sql = Rewrite(lstTokens)
                 Return st
             End If
         End If
@@ -535,7 +585,7 @@ Friend Module TSqlBatch
         lst.AddRange(Tokenize("DELETE FROM " & sTable & " WHERE rowid IN (SELECT " & sTarget & ".rowid FROM " & sRest & ")"))
     End Sub
 
-    Private Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
+    Friend Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
         Dim lstResult As New List(Of List(Of Token))
         Dim lstPart As New List(Of Token)
         Dim iDepth As Integer = 0
@@ -563,6 +613,8 @@ Friend Module TSqlBatch
             bCreateTable = iSecond >= 0 AndAlso lst(iSecond).IsWord("TABLE")
         End If
 
+        If iFirst >= 0 Then RewriteAssignments(lst, iFirst)
+        RewriteApply(lst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("UPDATE") Then RewriteUpdateFrom(lst, iFirst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("DELETE") Then RewriteDeleteFrom(lst, iFirst)
 
@@ -590,9 +642,21 @@ Friend Module TSqlBatch
                 ' LIKE 'SO[0-9]%': SQLite's LIKE knows no [ ] classes; the same test as a regular expression.
                 lst(i) = New Token(TokenKind.Word, "REGEXP")
                 lst(iNext) = New Token(TokenKind.Text, "'" & TSqlLikePattern.ToRegex(lst(iNext).Text.Substring(1, lst(iNext).Text.Length - 2).Replace("''", "'")).Replace("'", "''") & "'")
-            ElseIf tok.IsWord("dbo") AndAlso i + 1 < lst.Count AndAlso lst(i + 1).IsSymbol(".") Then
-                ' dbo.[Param]: SQLite would take dbo for an attached database; the table is the main one's.
-                lst.RemoveRange(i, 2)
+            ElseIf (tok.IsWord("dbo") OrElse (tok.Kind = TokenKind.Name AndAlso TSqlRoutines.PlainName(tok.Text).Equals("dbo", StringComparison.OrdinalIgnoreCase))) AndAlso
+                   iNext >= 0 AndAlso lst(iNext).IsSymbol(".") Then
+                Dim iName = NextSignificant(lst, iNext)
+                Dim iParen = If(iName >= 0, NextSignificant(lst, iName), -1)
+                If iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then
+                    ' dbo.F(args): a scalar function of the database, which the SQLite function TSQL_CALL runs.
+                    Dim lstCall As New List(Of Token) From {New Token(TokenKind.Word, "TSQL_CALL"), New Token(TokenKind.Symbol, "("),
+                                                            New Token(TokenKind.Text, "'" & TSqlRoutines.PlainName(lst(iName).Text).Replace("'", "''") & "'")}
+                    If Not lst(NextSignificant(lst, iParen)).IsSymbol(")") Then lstCall.Add(New Token(TokenKind.Symbol, ","))
+                    lst.RemoveRange(i, iParen - i + 1)
+                    lst.InsertRange(i, lstCall)
+                Else
+                    ' dbo.[Param]: SQLite would take dbo for an attached database; the table is the main one's.
+                    lst.RemoveRange(i, iNext - i + 1)
+                End If
                 Continue While
             ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "IFNULL")
@@ -689,6 +753,218 @@ Friend Module TSqlBatch
         Return Join(lst, 0, lst.Count - 1)
     End Function
 
+    ''' <summary>The first item of the SELECT list that starts at iSelect, after DISTINCT and TOP n.</summary>
+    Friend Function FirstSelectItem(lst As List(Of Token), iSelect As Integer) As Integer
+        Dim iItem = NextSignificant(lst, iSelect)
+        If iItem >= 0 AndAlso lst(iItem).IsWord("DISTINCT", "ALL") Then iItem = NextSignificant(lst, iItem)
+        If iItem >= 0 AndAlso lst(iItem).IsWord("TOP") Then
+            iItem = NextSignificant(lst, iItem)
+            If iItem >= 0 AndAlso lst(iItem).IsSymbol("(") Then iItem = MatchingParen(lst, iItem)
+            iItem = NextSignificant(lst, iItem)
+        End If
+        Return iItem
+    End Function
+
+    ''' <summary>
+    ''' X CROSS APPLY src [AS] a, X OUTER APPLY src [AS] a: SQLite has no lateral join, but its json_each
+    ''' takes arguments from the rows before it. So src's rows, for each row of X, are made a JSON array:
+    ''' a table function [dbo.]F(args) by TSQL_TABLE('F', args), a (SELECT ...) by json_group_array over it;
+    ''' the APPLY becomes [LEFT] JOIN json_each(rows) AS a [ON 1], and each a.col json_extract(a.value, '$."col"').
+    ''' A column of src must be named with its alias (a.col), as the given SQL does.
+    ''' </summary>
+    Private Sub RewriteApply(lst As List(Of Token))
+        While True
+            Dim iApply = lst.FindIndex(Function(t) t.IsWord("APPLY"))
+            If iApply < 0 Then Exit Sub
+            Dim iKind = PrevSignificant(lst, iApply)
+            Dim bOuter As Boolean = lst(iKind).IsWord("OUTER")
+            Dim iSource = NextSignificant(lst, iApply)
+            Dim iSourceEnd As Integer
+            Dim sName As String = Nothing
+            Dim lstRows As New List(Of Token)
+            If lst(iSource).IsSymbol("(") Then
+                iSourceEnd = MatchingParen(lst, iSource)
+                Dim lstSelect = lst.GetRange(iSource + 1, iSourceEnd - iSource - 1)
+                Dim lstPairs As New List(Of String)
+                For Each sColumn In SelectColumnNames(lstSelect)
+                    lstPairs.Add("'" & sColumn.Replace("'", "''") & "', [" & sColumn & "]")
+                Next
+                lstRows.AddRange(Tokenize("(SELECT json_group_array(json_object(" & String.Join(", ", lstPairs) & ")) FROM ("))
+                lstRows.AddRange(lstSelect)
+                lstRows.AddRange(Tokenize("))"))
+            Else
+                Dim iName = iSource
+                sName = TSqlRoutines.ReadName(lst, iName)
+                Dim iOpen = NextSignificant(lst, iName)
+                iSourceEnd = MatchingParen(lst, iOpen)
+                lstRows.AddRange(Tokenize("TSQL_TABLE('" & sName.Replace("'", "''") & "'" & If(lst(NextSignificant(lst, iOpen)).IsSymbol(")"), "", ", ")))
+                lstRows.AddRange(lst.GetRange(iOpen + 1, iSourceEnd - iOpen))
+            End If
+            Dim iAlias = NextSignificant(lst, iSourceEnd)
+            If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = NextSignificant(lst, iAlias)
+            Dim sAlias As String
+            If iAlias >= 0 AndAlso (lst(iAlias).Kind = TokenKind.Name OrElse (lst(iAlias).Kind = TokenKind.Word AndAlso Not lst(iAlias).IsWord(_NotTerms))) Then
+                sAlias = lst(iAlias).Text
+            Else
+                ' No alias: the function's name names the rows.
+                If sName Is Nothing Then Throw New NotSupportedException("APPLY (SELECT ...) needs an alias.")
+                sAlias = "[" & sName & "]"
+                iAlias = iSourceEnd
+            End If
+            Dim lstBefore = lst.GetRange(0, iKind)
+            Dim lstAfter = lst.GetRange(iAlias + 1, lst.Count - iAlias - 1)
+            RewriteApplyColumns(lstBefore, sAlias)
+            RewriteApplyColumns(lstAfter, sAlias)
+            lst.Clear()
+            lst.AddRange(lstBefore)
+            lst.AddRange(Tokenize(If(bOuter, " LEFT JOIN ", " JOIN ") & "json_each("))
+            lst.AddRange(lstRows)
+            lst.AddRange(Tokenize(") AS " & sAlias & If(bOuter, " ON 1 ", " ")))
+            lst.AddRange(lstAfter)
+        End While
+    End Sub
+
+    ''' <summary>Each a.col of the APPLY's alias becomes json_extract(a.value, '$."col"'), named col where it is a whole item of a SELECT list.</summary>
+    Private Sub RewriteApplyColumns(lst As List(Of Token), sAlias As String)
+        Dim sPlainAlias As String = TSqlRoutines.PlainName(sAlias)
+        For j As Integer = lst.Count - 3 To 0 Step -1
+            If (lst(j).Kind <> TokenKind.Word AndAlso lst(j).Kind <> TokenKind.Name) OrElse Not String.Equals(TSqlRoutines.PlainName(lst(j).Text), sPlainAlias, StringComparison.OrdinalIgnoreCase) Then Continue For
+            If Not lst(j + 1).IsSymbol(".") OrElse (lst(j + 2).Kind <> TokenKind.Word AndAlso lst(j + 2).Kind <> TokenKind.Name) Then Continue For
+            If j > 0 AndAlso lst(j - 1).IsSymbol(".") Then Continue For
+            Dim sColumn As String = TSqlRoutines.PlainName(lst(j + 2).Text)
+            Dim sValue As String = "json_extract(" & sAlias & ".value, '$.""" & sColumn.Replace("'", "''") & """')"
+            If IsSelectItem(lst, j, j + 2) Then sValue &= " AS [" & sColumn & "]"
+            lst.RemoveRange(j, 3)
+            lst.InsertRange(j, Tokenize(sValue))
+        Next
+    End Sub
+
+    ''' <summary>True where tokens iStart..iEnd are one whole item of a SELECT list (no alias of their own).</summary>
+    Private Function IsSelectItem(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        Dim iPrev = PrevSignificant(lst, iStart)
+        Dim iNext = NextSignificant(lst, iEnd)
+        If iPrev < 0 OrElse Not (lst(iPrev).IsWord("SELECT", "DISTINCT") OrElse lst(iPrev).IsSymbol(",") OrElse lst(iPrev).Kind = TokenKind.Number) Then Return False
+        If iNext >= 0 AndAlso Not (lst(iNext).IsSymbol(",") OrElse lst(iNext).IsSymbol(")") OrElse lst(iNext).IsWord(_SelectListEnds)) Then Return False
+        Dim iDepth As Integer = 0
+        For j As Integer = iStart - 1 To 0 Step -1
+            If lst(j).IsSymbol(")") Then iDepth += 1
+            If lst(j).IsSymbol("(") Then
+                If iDepth = 0 Then Return False
+                iDepth -= 1
+            End If
+            If iDepth = 0 AndAlso lst(j).IsWord("SELECT") Then Return True
+            If iDepth = 0 AndAlso lst(j).IsWord("FROM", "WHERE", "BY", "HAVING", "ON", "SET", "VALUES", "JOIN") Then Return False
+        Next
+        Return False
+    End Function
+
+    ''' <summary>The names of the columns of a SELECT (tokens from the SELECT): each item's alias, or its column's name.</summary>
+    Private Function SelectColumnNames(lst As List(Of Token)) As List(Of String)
+        Dim lstNames As New List(Of String)
+        Dim iItem = FirstSelectItem(lst, NextSignificant(lst, -1))
+        While iItem >= 0
+            Dim iEnd As Integer = lst.Count
+            Dim bMore As Boolean = False
+            Dim iDepth As Integer = 0
+            For j As Integer = iItem To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord(_SelectListEnds) Then iEnd = j : Exit For
+                If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iEnd = j : bMore = True : Exit For
+            Next
+            Dim iEquals = NextSignificant(lst, iItem)
+            Dim iLast = PrevSignificant(lst, iEnd)
+            If (lst(iItem).Kind = TokenKind.Name OrElse lst(iItem).Kind = TokenKind.Word) AndAlso iEquals >= 0 AndAlso iEquals < iEnd AndAlso lst(iEquals).IsSymbol("=") Then
+                lstNames.Add(TSqlRoutines.PlainName(lst(iItem).Text))
+            ElseIf lst(iLast).Kind = TokenKind.Name OrElse (lst(iLast).Kind = TokenKind.Word AndAlso Not lst(iLast).IsWord("END")) Then
+                lstNames.Add(TSqlRoutines.PlainName(lst(iLast).Text))
+            ElseIf lst(iLast).Kind = TokenKind.Text AndAlso lst(PrevSignificant(lst, iLast)).IsWord("AS") Then
+                lstNames.Add(lst(iLast).Text.Trim("'"c))
+            Else
+                Throw New NotSupportedException("No column name was specified for column " & (lstNames.Count + 1) & " of the APPLY.")
+            End If
+            If Not bMore Then Exit While
+            iItem = NextSignificant(lst, iEnd)
+        End While
+        Return lstNames
+    End Function
+
+    Private ReadOnly _UpdateSetEnds As String() = {"FROM", "WHERE", "OUTPUT", "OPTION"}
+
+    ''' <summary>
+    ''' A variable set inside a statement, row by row: SELECT @a = x, @b = y FROM ... and, in an UPDATE,
+    ''' SET @v = col = x. Each assignment becomes TSQL_SETVAR('@a', x) (UPDATE: col = TSQL_SETVAR('@v', x)),
+    ''' and each other use of the variable in the statement TSQL_GETVAR('@a'): SQLite evaluates them for
+    ''' each row in turn, on the batch's variables.
+    ''' </summary>
+    Private Sub RewriteAssignments(lst As List(Of Token), iFirst As Integer)
+        Dim bUpdate As Boolean = lst(iFirst).IsWord("UPDATE")
+        Dim iItem As Integer
+        Dim asEnds As String()
+        If bUpdate Then
+            Dim iSet As Integer = -1, iDepth As Integer = 0
+            For j As Integer = iFirst To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord("SET") Then iSet = j : Exit For
+            Next
+            If iSet < 0 Then Exit Sub
+            iItem = NextSignificant(lst, iSet)
+            asEnds = _UpdateSetEnds
+        ElseIf lst(iFirst).IsWord("SELECT") Then
+            iItem = FirstSelectItem(lst, iFirst)
+            asEnds = _SelectListEnds
+        Else
+            Exit Sub
+        End If
+
+        Dim lstVariables As New List(Of String)
+        While iItem >= 0
+            Dim iEnd As Integer = lst.Count
+            Dim bMore As Boolean = False
+            Dim iDepth As Integer = 0
+            For j As Integer = iItem To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth < 0 OrElse (iDepth = 0 AndAlso lst(j).IsWord(asEnds)) Then iEnd = j : Exit For
+                If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iEnd = j : bMore = True : Exit For
+            Next
+            Dim iEquals = NextSignificant(lst, iItem)
+            If lst(iItem).Kind = TokenKind.Word AndAlso lst(iItem).Text.StartsWith("@") AndAlso iEquals >= 0 AndAlso iEquals < iEnd AndAlso lst(iEquals).IsSymbol("=") Then
+                Dim iValue = NextSignificant(lst, iEquals)
+                Dim lstNew As New List(Of Token)
+                If bUpdate Then
+                    ' @v = col = x: the column keeps its "col =".
+                    Dim iColumnEquals = NextSignificant(lst, iValue)
+                    If iColumnEquals < 0 OrElse iColumnEquals >= iEnd OrElse Not lst(iColumnEquals).IsSymbol("=") Then Throw New NotSupportedException("The stand-in sets a variable in an UPDATE only together with a column: SET @v = column = expression.")
+                    lstNew.AddRange(lst.GetRange(iValue, iColumnEquals - iValue + 1))
+                    iValue = NextSignificant(lst, iColumnEquals)
+                End If
+                lstNew.Add(New Token(TokenKind.Word, "TSQL_SETVAR"))
+                lstNew.Add(New Token(TokenKind.Symbol, "("))
+                lstNew.Add(New Token(TokenKind.Text, "'" & lst(iItem).Text & "'"))
+                lstNew.Add(New Token(TokenKind.Symbol, ","))
+                lstNew.AddRange(lst.GetRange(iValue, iEnd - iValue))
+                lstNew.Add(New Token(TokenKind.Symbol, ")"))
+                lstVariables.Add(lst(iItem).Text)
+                lst.RemoveRange(iItem, iEnd - iItem)
+                lst.InsertRange(iItem, lstNew)
+                iEnd = iItem + lstNew.Count
+            End If
+            If Not bMore Then Exit While
+            iItem = NextSignificant(lst, iEnd)
+        End While
+        If lstVariables.Count = 0 Then Exit Sub
+
+        For j As Integer = lst.Count - 1 To 0 Step -1
+            Dim tok = lst(j)
+            If tok.Kind = TokenKind.Word AndAlso lstVariables.Exists(Function(v) String.Equals(v, tok.Text, StringComparison.OrdinalIgnoreCase)) Then
+                lst.RemoveAt(j)
+                lst.InsertRange(j, {New Token(TokenKind.Word, "TSQL_GETVAR"), New Token(TokenKind.Symbol, "("), New Token(TokenKind.Text, "'" & tok.Text & "'"), New Token(TokenKind.Symbol, ")")})
+            End If
+        Next
+    End Sub
+
     Private ReadOnly _SelectListEnds As String() = {"FROM", "INTO", "WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION"}
 
     ''' <summary>In the SELECT list from iSelect, T-SQL's "[alias] = expression" becomes "expression AS [alias]".</summary>
@@ -738,7 +1014,8 @@ Friend Module TSqlBatch
     ''' <summary>
     ''' T-SQL joins text with +, SQLite with ||. A chain of terms joined by + alone is text for certain when
     ''' one term is a text literal that SQL Server can't read as a number or a date (else SQL Server fails):
-    ''' only such chains take ||. Any other +, numeric or unsure, stays.
+    ''' such chains take ||. Any other chain of + alone takes TSQL_ADD, which decides by the values; a + next
+    ''' to other arithmetic stays.
     ''' </summary>
     Private Sub RewriteConcatenation(lst As List(Of Token))
         Dim i As Integer = 0
@@ -782,6 +1059,24 @@ Friend Module TSqlBatch
                 For Each j In lstPlus
                     lst(j) = New Token(TokenKind.Symbol, "||")
                 Next
+            ElseIf bChain Then
+                ' Unsure (columns, variables, functions): TSQL_ADD joins text to text and adds numbers, as
+                ' SQL Server does by the values' types: a + b + c gives TSQL_ADD(TSQL_ADD(a, b), c).
+                Dim lstNew As New List(Of Token)
+                For Each j In lstPlus
+                    lstNew.Add(New Token(TokenKind.Word, "TSQL_ADD"))
+                    lstNew.Add(New Token(TokenKind.Symbol, "("))
+                Next
+                lstNew.AddRange(lst.GetRange(iLeft, lstPlus(0) - iLeft))
+                For k As Integer = 0 To lstPlus.Count - 1
+                    Dim iTermEnd As Integer = If(k = lstPlus.Count - 1, iLast, lstPlus(k + 1) - 1)
+                    lstNew.Add(New Token(TokenKind.Symbol, ","))
+                    lstNew.AddRange(lst.GetRange(lstPlus(k) + 1, iTermEnd - lstPlus(k)))
+                    lstNew.Add(New Token(TokenKind.Symbol, ")"))
+                Next
+                lst.RemoveRange(iLeft, iLast - iLeft + 1)
+                lst.InsertRange(iLeft, lstNew)
+                i = iLeft
             End If
             ' On from the next token, not past the chain: a term's parentheses may hold a chain of their own.
             i += 1
@@ -846,6 +1141,8 @@ Friend Module TSqlBatch
             If iStart < 0 Then Return -1
             ' A function's name before its parentheses.
             Dim iName = PrevSignificant(lst, iStart)
+            ' f() OVER (...): a window function, no plain term.
+            If iName >= 0 AndAlso lst(iName).IsWord("OVER") Then Return -1
             If iName < 0 OrElse lst(iName).Kind <> TokenKind.Word OrElse lst(iName).IsWord(_NotTerms) Then Return iStart
             iStart = iName
         ElseIf tok.Kind = TokenKind.Name OrElse (tok.Kind = TokenKind.Word AndAlso Not tok.IsWord(_NotTerms)) Then

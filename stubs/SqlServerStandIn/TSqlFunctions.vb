@@ -232,11 +232,169 @@ End Class
 <SqliteFunction(Name:="RAISERROR", Arguments:=-1, FuncType:=FunctionType.Scalar)>
 Public Class TSqlRaisError
     Inherits SqliteFunction
-    ''' <summary>RAISERROR (message, severity, state, ...): above severity 10 the statement fails with the message; else nothing.</summary>
+    ''' <summary>
+    ''' RAISERROR (message, severity, state, argument, ...): above severity 10 the statement fails with the
+    ''' message, each %s, %d or %i in it replaced by the next argument; else nothing.
+    ''' </summary>
     Public Overrides Function Invoke(args() As Object) As Object
         If args.Length > 1 AndAlso Not IsNull(args(1)) AndAlso Convert.ToInt64(args(1), CultureInfo.InvariantCulture) > 10 Then
-            Return New Exception(Convert.ToString(args(0), CultureInfo.InvariantCulture))
+            Dim asParts As String() = Text.RegularExpressions.Regex.Split(Convert.ToString(args(0), CultureInfo.InvariantCulture), "(%[sdi])")
+            Dim sb As New Text.StringBuilder
+            Dim iArgument As Integer = 3
+            For Each sPart In asParts
+                If (sPart = "%s" OrElse sPart = "%d" OrElse sPart = "%i") AndAlso iArgument < args.Length Then
+                    sb.Append(Convert.ToString(args(iArgument), CultureInfo.InvariantCulture))
+                    iArgument += 1
+                Else
+                    sb.Append(sPart)
+                End If
+            Next
+            Return New Exception(sb.ToString())
         End If
         Return DBNull.Value
+    End Function
+End Class
+
+''' <summary>
+''' TSQL_CALL('F', args...): the database's scalar function dbo.F (TSqlRoutines), its body run on the same
+''' SQLite connection with the arguments as its parameters; the value its RETURN gives, as its RETURNS type.
+''' </summary>
+<SqliteFunction(Name:="TSQL_CALL", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlCall
+    Inherits SqliteFunction
+    Private ReadOnly _dbOwner As StandInDatabase = StandInDatabase.Opening
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        Try
+            Dim aoArguments(args.Length - 2) As Object
+            Array.Copy(args, 1, aoArguments, 0, aoArguments.Length)
+            Return StandInCommand.CallFunction(_dbOwner, Convert.ToString(args(0)), aoArguments)
+        Catch ex As Exception
+            ' SQLite fails the statement with the message.
+            Return ex
+        End Try
+    End Function
+End Class
+
+''' <summary>TSQL_SETVAR('@v', value): sets the batch's variable @v to value, row by row, and gives the value.</summary>
+<SqliteFunction(Name:="TSQL_SETVAR", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlVarSet
+    Inherits SqliteFunction
+    Private ReadOnly _dbOwner As StandInDatabase = StandInDatabase.Opening
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        _dbOwner.Variables(Convert.ToString(args(0))) = If(args(1), DBNull.Value)
+        Return args(1)
+    End Function
+End Class
+
+''' <summary>TSQL_GETVAR('@v'): the value the batch's variable @v holds now.</summary>
+<SqliteFunction(Name:="TSQL_GETVAR", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlVarGet
+    Inherits SqliteFunction
+    Private ReadOnly _dbOwner As StandInDatabase = StandInDatabase.Opening
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        Dim oValue As Object = Nothing
+        If _dbOwner.Variables IsNot Nothing AndAlso _dbOwner.Variables.TryGetValue(Convert.ToString(args(0)), oValue) Then Return oValue
+        Return DBNull.Value
+    End Function
+End Class
+
+''' <summary>
+''' TSQL_TABLE('F', args...): the rows of the database's inline table function dbo.F for these arguments, as
+''' a JSON array of objects (column: value), which json_each reads in the place of CROSS / OUTER APPLY.
+''' </summary>
+<SqliteFunction(Name:="TSQL_TABLE", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlTable
+    Inherits SqliteFunction
+    Private ReadOnly _dbOwner As StandInDatabase = StandInDatabase.Opening
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        Try
+            Dim aoArguments(args.Length - 2) As Object
+            Array.Copy(args, 1, aoArguments, 0, aoArguments.Length)
+            Return ToJson(StandInCommand.CallTableFunction(_dbOwner, Convert.ToString(args(0)), aoArguments))
+        Catch ex As Exception
+            Return ex
+        End Try
+    End Function
+
+    Private Shared Function ToJson(tbl As DataTable) As String
+        Dim sb As New Text.StringBuilder("[")
+        For Each row As DataRow In tbl.Rows
+            If sb.Length > 1 Then sb.Append(",")
+            sb.Append("{")
+            For k As Integer = 0 To tbl.Columns.Count - 1
+                If k > 0 Then sb.Append(",")
+                sb.Append(JsonText(tbl.Columns(k).ColumnName)).Append(":").Append(JsonValue(row(k)))
+            Next
+            sb.Append("}")
+        Next
+        Return sb.Append("]").ToString()
+    End Function
+
+    Private Shared Function JsonValue(oValue As Object) As String
+        If IsNull(oValue) Then Return "null"
+        Select Case Type.GetTypeCode(oValue.GetType())
+            Case TypeCode.Boolean : Return If(CBool(oValue), "1", "0")
+            Case TypeCode.Byte, TypeCode.SByte, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32, TypeCode.UInt32, TypeCode.Int64, TypeCode.UInt64, TypeCode.Decimal
+                Return Convert.ToString(oValue, CultureInfo.InvariantCulture)
+            Case TypeCode.Double, TypeCode.Single : Return Convert.ToDouble(oValue).ToString("R", CultureInfo.InvariantCulture)
+            Case TypeCode.DateTime : Return JsonText(CDate(oValue).ToString(DateFormat, CultureInfo.InvariantCulture))
+            Case Else : Return JsonText(Convert.ToString(oValue, CultureInfo.InvariantCulture))
+        End Select
+    End Function
+
+    Private Shared Function JsonText(sValue As String) As String
+        Dim sb As New Text.StringBuilder("""")
+        For Each c As Char In sValue
+            Select Case c
+                Case """"c : sb.Append("\""")
+                Case "\"c : sb.Append("\\")
+                Case Else
+                    If AscW(c) < 32 Then sb.Append("\u").Append(AscW(c).ToString("x4")) Else sb.Append(c)
+            End Select
+        Next
+        Return sb.Append("""").ToString()
+    End Function
+End Class
+
+''' <summary>
+''' TSQL_ADD(a, b): T-SQL's a + b where the batch doesn't show the types: text joined to text; else a number
+''' (text read as a number); a date (ISO text) and a number give the date that many days on; NULL gives NULL.
+''' </summary>
+<SqliteFunction(Name:="TSQL_ADD", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlAdd
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(0)) OrElse IsNull(args(1)) Then Return DBNull.Value
+        Dim bText0 As Boolean = TypeOf args(0) Is String
+        Dim bText1 As Boolean = TypeOf args(1) Is String
+        If bText0 AndAlso bText1 Then Return CStr(args(0)) & CStr(args(1))
+        Dim dte As DateTime
+        If bText0 AndAlso TryIsoDate(CStr(args(0)), dte) Then Return dte.AddDays(Convert.ToDouble(args(1), CultureInfo.InvariantCulture)).ToString(DateFormat, CultureInfo.InvariantCulture)
+        If bText1 AndAlso TryIsoDate(CStr(args(1)), dte) Then Return dte.AddDays(Convert.ToDouble(args(0), CultureInfo.InvariantCulture)).ToString(DateFormat, CultureInfo.InvariantCulture)
+        Try
+            Dim o0 As Object = ToNumber(args(0))
+            Dim o1 As Object = ToNumber(args(1))
+            If TypeOf o0 Is Long AndAlso TypeOf o1 Is Long Then Return CLng(o0) + CLng(o1)
+            Return Convert.ToDouble(o0, CultureInfo.InvariantCulture) + Convert.ToDouble(o1, CultureInfo.InvariantCulture)
+        Catch ex As Exception
+            Return ex
+        End Try
+    End Function
+
+    Private Shared Function TryIsoDate(sValue As String, ByRef dte As DateTime) As Boolean
+        Return DateTime.TryParseExact(sValue, {DateFormat, "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dte)
+    End Function
+
+    Private Shared Function ToNumber(oValue As Object) As Object
+        If Not TypeOf oValue Is String Then Return oValue
+        Dim lValue As Long
+        If Long.TryParse(CStr(oValue).Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, lValue) Then Return lValue
+        Dim dblValue As Double
+        If Double.TryParse(CStr(oValue).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, dblValue) Then Return dblValue
+        Throw New InvalidCastException("Conversion failed when converting the value '" & CStr(oValue) & "' to a number.")
     End Function
 End Class
