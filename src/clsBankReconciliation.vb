@@ -177,7 +177,7 @@ Public Class clsBankReconciliation
                 With .dbcConnector
                     dsData = .GetDataSet(sSQL)
                     Select Case .DatasetIsEmpty(dsData)
-                        Case ICS_Enums.ErrorTrueFalse.ErrorFound
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                         Case DBConnector.TrueFalseErrorType.False
                             ' The first row's ID is returned. The result stays 0 when nothing
@@ -1742,14 +1742,14 @@ Public Class clsBankReconciliation
 
             Dim dsCheckExist As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsCheckExist)
-                Case ICS_Enums.ErrorTrueFalse.ErrorFound
+                Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return DBConnector.TrueFalseErrorType.Error
                 ' An empty result means no reconciliation matched and returns TFE_False. Any row
                 ' returns TFE_True.
-                Case ICS_Enums.TrueFalse.True
+                Case DBConnector.TrueFalseErrorType.True
                     Return DBConnector.TrueFalseErrorType.False
-                Case ICS_Enums.TrueFalse.False
+                Case DBConnector.TrueFalseErrorType.False
                     Return DBConnector.TrueFalseErrorType.True
             End Select
         Catch ex As Exception
@@ -1795,7 +1795,7 @@ Public Class clsBankReconciliation
                 With .dbcConnector
                     dsRecordData = .GetDataSet(sSQL)
                     Select Case .DatasetIsEmpty(dsRecordData)
-                        Case ICS_Enums.ErrorTrueFalse.ErrorFound
+                        Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                         Case DBConnector.TrueFalseErrorType.False
                             bRecordFound = True
@@ -1860,7 +1860,7 @@ Public Class clsBankReconciliation
                 Using dsRecordNo As DataSet = .dbcConnector.GetDataSet(sSQL)
                     With .dbcConnector
                         Select Case .DatasetIsEmpty(dsRecordNo)
-                            Case ICS_Enums.ErrorTrueFalse.ErrorFound
+                            Case DBConnector.TrueFalseErrorType.Error
                                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                             Case DBConnector.TrueFalseErrorType.False
                                 sStatementNo = dsRecordNo.Tables(0).Rows(0).Item("StatementNo").ToString
@@ -2146,14 +2146,14 @@ Public Class clsBankReconciliation
 
             Select Case chlHandler.DatabaseObject.DatasetIsEmpty(dsItemList)
 
-                Case ICS_Enums.ErrorTrueFalse.ErrorFound
+                Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case ICS_Enums.TrueFalse.True
+                Case DBConnector.TrueFalseErrorType.True
                     Return False
 
-                Case ICS_Enums.TrueFalse.False
+                Case DBConnector.TrueFalseErrorType.False
 
                     ' If there is more than one record found, 
                     ' return false, so that the grid can be brought up

@@ -111,16 +111,16 @@ Partial Public Class clsCommonFunctions
             ds = typConnection.dbcConnector.GetDataSet(strSQL)
             ' On a database error the failure is logged and the result stays empty.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
-                Case ICS_Enums.enumDatasetEmptyResult.DatabaseError ' Query Failed
+                Case DBConnector.TrueFalseErrorType.Error ' Query Failed
                     typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException)
-                Case ICS_Enums.enumDatasetEmptyResult.IsNotEmpty '	- the data set contains some records
+                Case DBConnector.TrueFalseErrorType.False '	- the data set contains some records
                     ' Falls back to the login name when the display name is blank.
                     If ds.Tables(0).Rows(0).Item("Name").ToString.Trim = "" Then
                         GetUserNameText = ds.Tables(0).Rows(0).Item("Username").ToString.Trim
                     Else
                         GetUserNameText = ds.Tables(0).Rows(0).Item("Name").ToString.Trim
                     End If
-                Case ICS_Enums.enumDatasetEmptyResult.IsEmpty ' - the data set is empty
+                Case DBConnector.TrueFalseErrorType.True ' - the data set is empty
                     GetUserNameText = ""
             End Select
         Catch ex As Exception

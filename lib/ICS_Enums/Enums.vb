@@ -81,24 +81,6 @@ Public Enum eSupportLineType
     ACTUAL = 1
 End Enum
 
-''' <summary>The failed result of DBConnector's DatasetIsEmpty (-1).</summary>
-Public Enum ErrorTrueFalse
-    ErrorFound = -1
-End Enum
-
-''' <summary>DatasetIsEmpty's answer to "is the data set empty": 1 empty, 0 holding rows.</summary>
-Public Enum TrueFalse
-    [False] = 0
-    [True] = 1
-End Enum
-
-''' <summary>The result of DBConnector's DatasetIsEmpty: -1 failed, 0 holds rows, 1 empty.</summary>
-Public Enum enumDatasetEmptyResult
-    DatabaseError = -1
-    IsNotEmpty = 0
-    IsEmpty = 1
-End Enum
-
 ''' <summary>The Numfield1 of an INTERNAL_PRICING_CODE parameter row.</summary>
 Public Enum eInternalPricingCodes
     FuelLevy = 1
