@@ -2358,7 +2358,9 @@ CREATE TABLE [WMS_StockTransaction] (
     [isImported] INT NOT NULL DEFAULT 0,
     [DateExported] DATETIME NULL,
     [isExported] INT NOT NULL DEFAULT 0,
-    [IsProcessed] INT NOT NULL DEFAULT 0
+    [IsProcessed] INT NOT NULL DEFAULT 0,
+    [DocDateOpenBalQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TxnDateOpenBalQty] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
 -- Transport (TMS): drivers, fleet (vehicles) and vehicle types, each with its text by language.
@@ -2592,7 +2594,9 @@ CREATE TABLE [WMS_ProdWH] (
     [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [StocktakeQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [UseDefaultBinOnly] INT NOT NULL DEFAULT 0,
-    [WIPQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [WIPQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [EstimatedLowStockDate] DATETIME NULL,
+    [EstimatedLowStockQty] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [WMS_ProdWHBatch] (
@@ -3170,7 +3174,8 @@ CREATE TABLE [StockOrder] (
     [ExternalOrderType] NVARCHAR(255) NULL,
     [EDIResponsePrincipalWH] NVARCHAR(255) NULL,
     [PickupDate] DATETIME NULL,
-    [ExternalInvoiceStatus] NVARCHAR(255) NULL
+    [ExternalInvoiceStatus] NVARCHAR(255) NULL,
+    [CreatedFromCustomerOrder] INT NOT NULL DEFAULT 0
 )
 GO
 -- Sales order lines: the product, quantities (entered and in stock units, SOHQuantity the committed one), prices and tax of each line.
@@ -3428,7 +3433,10 @@ CREATE TABLE [StocktakeLine] (
     [WIPQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [ReasonID] INT NOT NULL DEFAULT 0,
     [LineNotes] NVARCHAR(MAX) NULL,
-    [ManualReason] NVARCHAR(MAX) NULL
+    [ManualReason] NVARCHAR(MAX) NULL,
+    [ProductCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OrigBinLocationID] INT NOT NULL DEFAULT 0,
+    [LooseStockQty] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
 
@@ -3463,7 +3471,23 @@ CREATE TABLE [WMS_Package] (
     [InStocktake] INT NOT NULL DEFAULT 0,
     [PrincipalID] INT NOT NULL DEFAULT 0,
     [PackageTypeID] INT NOT NULL DEFAULT 0,
-    [IncludeSlipsheet] INT NOT NULL DEFAULT 0
+    [IncludeSlipsheet] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [PackageNumberID] INT NOT NULL DEFAULT 0,
+    [PalletTypeID] INT NOT NULL DEFAULT 0,
+    [PackageTypeEnum] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [StoreReceiverID] INT NOT NULL DEFAULT 0,
+    [IsChildPackage] INT NOT NULL DEFAULT 0,
+    [IsPrinted] INT NOT NULL DEFAULT 0,
+    [NotForStorageFlag] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateDespatched] DATETIME NULL,
+    [DespatchedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
 )
 GO
 
@@ -4084,7 +4108,9 @@ CREATE TABLE [WMS_PackageLine] (
     [GradeID] INT NOT NULL DEFAULT 0,
     [UseByDate] DATETIME NULL,
     [MfgDate] DATETIME NULL,
-    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OrigQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChildPackageID] INT NOT NULL DEFAULT 0
 )
 GO
 -- The putaway statuses (NumField1 holds ePutawayStatus).
@@ -4892,6 +4918,1126 @@ GO
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
 -- (issue 13 writes here)
 -- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====
+-- Warehouse assets (AMS): asset products and their text by language, assets, sub-assets, asset transactions and depreciation.
+CREATE TABLE [AMS_Product] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [BookDeprMethodID] INT NOT NULL DEFAULT 0,
+    [BookDeprRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BookDeprYears] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxDeprMethodID] INT NOT NULL DEFAULT 0,
+    [TaxDeprRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxDeprYears] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxSameAsBook] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [Manufacturer] NVARCHAR(255) NULL,
+    [Brand] NVARCHAR(255) NULL,
+    [Model] NVARCHAR(255) NULL,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [AMS_Product_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AMS_ProductID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Manufacturer] NVARCHAR(255) NULL,
+    [Brand] NVARCHAR(255) NULL,
+    [Model] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [AMS_Asset] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AssetNo] NVARCHAR(255) NULL,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [DepartmentID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [PurchaseDate] DATETIME NULL,
+    [PurchaseCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ResidualValue] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DisposalDate] DATETIME NULL,
+    [DisposalValue] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BookDeprMethodID] INT NOT NULL DEFAULT 0,
+    [BookDeprRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BookDeprStartDate] DATETIME NULL,
+    [BookDeprEndDate] DATETIME NULL,
+    [BookDeprInitial] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BookDeprYTDInitial] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxSameAsBook] INT NOT NULL DEFAULT 0,
+    [TaxDeprMethodID] INT NOT NULL DEFAULT 0,
+    [TaxDeprRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxDeprStartDate] DATETIME NULL,
+    [TaxDeprEndDate] DATETIME NULL,
+    [TaxDeprInitial] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxDeprYTDInitial] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [SerialNo1] NVARCHAR(255) NULL,
+    [SerialNo2] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [AMS_SubAsset] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [AssetID] INT NOT NULL DEFAULT 0,
+    [SubAssetNo] NVARCHAR(255) NULL,
+    [AddedDate] DATETIME NULL,
+    [RemovedDate] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [AMS_Transaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [TranDate] DATETIME NULL,
+    [AssetID] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [DepartmentID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [PurchaseDate] DATETIME NULL,
+    [PurchaseCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ResidualValue] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BookDeprMethodID] INT NOT NULL DEFAULT 0,
+    [BookDeprRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BookDeprStartDate] DATETIME NULL,
+    [BookDeprEndDate] DATETIME NULL,
+    [BookDeprInitial] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxDeprMethodID] INT NOT NULL DEFAULT 0,
+    [TaxDeprRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxDeprStartDate] DATETIME NULL,
+    [TaxDeprEndDate] DATETIME NULL,
+    [TaxDeprInitial] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [AMS_Depreciation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AssetID] INT NOT NULL DEFAULT 0,
+    [TranDate] DATETIME NULL,
+    [DeprDate] DATETIME NULL,
+    [GLYearID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [BookDepr] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BookOverride] INT NOT NULL DEFAULT 0,
+    [TaxDepr] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxOverride] INT NOT NULL DEFAULT 0,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Barcodes: generated barcode numbers, barcode print definitions, barcode read layouts and barcodes scanned that matched nothing.
+CREATE TABLE [BarcodeNumber] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Barcode] NVARCHAR(255) NULL,
+    [WhenGenerated] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [BarCodeInfo] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [Symbology] INT NOT NULL DEFAULT 0,
+    [CharSet] INT NOT NULL DEFAULT 0,
+    [AutoModule] INT NOT NULL DEFAULT 0,
+    [ModuleWidth] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Orientation] INT NOT NULL DEFAULT 0,
+    [Alignment] INT NOT NULL DEFAULT 0,
+    [ShowText] INT NOT NULL DEFAULT 0,
+    [ShowParentheses] INT NOT NULL DEFAULT 0,
+    [Font] NVARCHAR(255) NULL,
+    [FontSize] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FontStyle] INT NOT NULL DEFAULT 0,
+    [TextAlignment] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [BarCodeRead] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [LongDescription] NVARCHAR(255) NULL,
+    [DefinitionDisplay] NVARCHAR(255) NULL,
+    [MaxLength] INT NOT NULL DEFAULT 0,
+    [MinLength] INT NOT NULL DEFAULT 0,
+    [MapConstants] NVARCHAR(255) NULL,
+    [MapFields] NVARCHAR(255) NULL,
+    [CharForProduct] NVARCHAR(255) NULL,
+    [CharForProductPart2] NVARCHAR(255) NULL,
+    [CharForProductPart3] NVARCHAR(255) NULL,
+    [CharForProductPart4] NVARCHAR(255) NULL,
+    [CharForProductBarcode] NVARCHAR(255) NULL,
+    [CharForBatchLot] NVARCHAR(255) NULL,
+    [CharForBatchDate] NVARCHAR(255) NULL,
+    [CharForSerialNo] NVARCHAR(255) NULL,
+    [CharForGrade] NVARCHAR(255) NULL,
+    [CharForUOM] NVARCHAR(255) NULL,
+    [CharForQuantity] NVARCHAR(255) NULL,
+    [CharForUseBy] NVARCHAR(255) NULL,
+    [CanBeSupplierProductCode] INT NOT NULL DEFAULT 0,
+    [CanBeCustomerProductCode] INT NOT NULL DEFAULT 0,
+    [SpecificSupplierID] INT NOT NULL DEFAULT 0,
+    [SpecificPrincipalID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [UnmatchedBarcodes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Barcode] NVARCHAR(255) NULL,
+    [BarcodeScanLogID] INT NOT NULL DEFAULT 0,
+    [ScanWhen] DATETIME NULL
+)
+GO
+-- Products: alternative products, kit components, bin classes and a product's quantity per bin class, custom fields, descriptions and their websites, styles, principal field defaults.
+CREATE TABLE [ProdAltProd] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [AltProdID] INT NOT NULL DEFAULT 0,
+    [Rank] NVARCHAR(255) NULL,
+    [IsAutoSubstitute] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ProdKitProd] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [KitProductID] INT NOT NULL DEFAULT 0,
+    [KitQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Sequence] NVARCHAR(255) NULL,
+    [KitProductGroupID] INT NOT NULL DEFAULT 0,
+    [ShowOnReceipt] INT NOT NULL DEFAULT 0,
+    [ExcludeFromSalesStats] INT NOT NULL DEFAULT 0,
+    [Mandatory] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_BinClass] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BinTypeID] INT NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Volume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Warning] INT NOT NULL DEFAULT 0,
+    [VolumeWarning] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [WeightWarning] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TemperatureZoneID] INT NOT NULL DEFAULT 0,
+    [AccessRatingID] INT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [MaximumProducts] INT NOT NULL DEFAULT 0,
+    [MaxVolumeFillPercent] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MaxWeightFillPercent] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [StorageType] INT NOT NULL DEFAULT 0,
+    [WarnNotEmpty] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ProductBinClass] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [BinClassID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ProductCustomField] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [CustomField1] NVARCHAR(255) NULL,
+    [CustomField2] NVARCHAR(255) NULL,
+    [CustomField3] NVARCHAR(255) NULL,
+    [CustomField4] NVARCHAR(255) NULL,
+    [CustomField5] NVARCHAR(255) NULL,
+    [CustomField6] NVARCHAR(255) NULL,
+    [CustomField7] NVARCHAR(255) NULL,
+    [CustomField8] NVARCHAR(255) NULL,
+    [CustomField9] NVARCHAR(255) NULL,
+    [CustomField10] NVARCHAR(255) NULL,
+    [CustomField11] NVARCHAR(255) NULL,
+    [CustomField12] NVARCHAR(255) NULL,
+    [CustomField13] NVARCHAR(255) NULL,
+    [CustomField14] NVARCHAR(255) NULL,
+    [CustomField15] NVARCHAR(255) NULL,
+    [CustomField16] NVARCHAR(255) NULL,
+    [CustomField17] NVARCHAR(255) NULL,
+    [CustomField18] NVARCHAR(255) NULL,
+    [CustomField19] NVARCHAR(255) NULL,
+    [CustomField20] NVARCHAR(255) NULL,
+    [CustomField21] NVARCHAR(255) NULL,
+    [CustomField22] NVARCHAR(255) NULL,
+    [CustomField23] NVARCHAR(255) NULL,
+    [CustomField24] NVARCHAR(255) NULL,
+    [CustomField25] NVARCHAR(255) NULL,
+    [CustomField26] NVARCHAR(255) NULL,
+    [CustomField27] NVARCHAR(255) NULL,
+    [CustomField28] NVARCHAR(255) NULL,
+    [CustomField29] NVARCHAR(255) NULL,
+    [CustomField30] NVARCHAR(255) NULL,
+    [CustomField31] NVARCHAR(255) NULL,
+    [CustomField32] NVARCHAR(255) NULL,
+    [CustomField33] NVARCHAR(255) NULL,
+    [CustomField34] NVARCHAR(255) NULL,
+    [CustomField35] NVARCHAR(255) NULL,
+    [CustomField36] NVARCHAR(255) NULL,
+    [CustomField37] NVARCHAR(255) NULL,
+    [CustomField38] NVARCHAR(255) NULL,
+    [CustomField39] NVARCHAR(255) NULL,
+    [CustomField40] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [ProductDescription] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductDescriptionTypeID] INT NOT NULL DEFAULT 0,
+    [FileTypeEnum] INT NOT NULL DEFAULT 0,
+    [FileContents] NVARCHAR(255) NULL,
+    [SEOTitle] NVARCHAR(255) NULL,
+    [SEODescription] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [ProductWebsite] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WebsiteID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ProductStyle] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_PrincipalProdFieldDefault] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [FieldID] INT NOT NULL DEFAULT 0,
+    [ValueID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Product warehouses: bin ranges, pick faces and the pick method order of each principal; area text by language.
+CREATE TABLE [WMS_ProdWHBinRange] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductWarehouseID] INT NOT NULL DEFAULT 0,
+    [Ranking] INT NOT NULL DEFAULT 0,
+    [BinLocationFromID] INT NOT NULL DEFAULT 0,
+    [BinLocationToID] INT NOT NULL DEFAULT 0,
+    [MinStockLevel] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MaxStockLevel] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReplenishMethodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ProdWHPickFace] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductWarehouseID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [MinQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MaxQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PickMethodPriority] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickMethodID] INT NOT NULL DEFAULT 0,
+    [PickMethodEnum] INT NOT NULL DEFAULT 0,
+    [Ranking] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_WHArea_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WMS_WHAreaID] INT NOT NULL,
+    [LanguageID] INT NOT NULL,
+    [AreaCode] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- Containers and their product lines (shared with manufacturing).
+CREATE TABLE [FML_Container] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Capacity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Type] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [KiloCapacityFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_ContainerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Records storage (RMS): records, their contents and actions, transfers, pick and putaway requests, storage units and their carriages.
+CREATE TABLE [RMS_Records] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RecordNo] NVARCHAR(255) NULL,
+    [Title] NVARCHAR(255) NULL,
+    [Subject] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [ActStatusID] INT NOT NULL DEFAULT 0,
+    [CurStatusID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [SignoutID] INT NOT NULL DEFAULT 0,
+    [DueDate] DATETIME NULL,
+    [RecordTypeID] INT NOT NULL DEFAULT 0,
+    [ProjectID] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [ClassificationID] INT NOT NULL DEFAULT 0,
+    [OwnerID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [DisposalID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [SecurityLevelID] INT NOT NULL DEFAULT 0,
+    [Creator] NVARCHAR(255) NULL,
+    [BarCode] NVARCHAR(255) NULL,
+    [RFID] NVARCHAR(255) NULL,
+    [Tab1ID] INT NOT NULL DEFAULT 0,
+    [Tab2ID] INT NOT NULL DEFAULT 0,
+    [Tab3ID] INT NOT NULL DEFAULT 0,
+    [Tab4ID] INT NOT NULL DEFAULT 0,
+    [Tab5ID] INT NOT NULL DEFAULT 0,
+    [UserField1ID] INT NOT NULL DEFAULT 0,
+    [UserField2ID] INT NOT NULL DEFAULT 0,
+    [UserField3ID] INT NOT NULL DEFAULT 0,
+    [UserField4ID] INT NOT NULL DEFAULT 0,
+    [UserField5ID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [ReservationID] INT NOT NULL DEFAULT 0,
+    [RecordImage] VARBINARY(MAX) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [RMS_Contents] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RecordID] INT NOT NULL DEFAULT 0,
+    [ContentTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [RMS_Actions] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RecordID] INT NOT NULL DEFAULT 0,
+    [ActionID] INT NOT NULL DEFAULT 0,
+    [ScheduledDate] DATETIME NULL,
+    [Comments] NVARCHAR(MAX) NULL,
+    [ActionUserID] INT NOT NULL DEFAULT 0,
+    [ActionDate] DATETIME NULL,
+    [AuthoriseUserID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [RMS_Transfers] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RecordID] INT NOT NULL DEFAULT 0,
+    [OldWarehouseID] INT NOT NULL DEFAULT 0,
+    [NewWarehouseID] INT NOT NULL DEFAULT 0,
+    [OldLocationID] INT NOT NULL DEFAULT 0,
+    [NewLocationID] INT NOT NULL DEFAULT 0,
+    [TransferDate] DATETIME NULL,
+    [CompletionDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Status] INT NOT NULL DEFAULT 0,
+    [Descendants] INT NOT NULL DEFAULT 0,
+    [ParentTfrID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [Details] NVARCHAR(255) NULL,
+    [CurStatusID] INT NOT NULL DEFAULT 0,
+    [PrevStatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [RMS_PickPutaway] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RecordID] INT NOT NULL DEFAULT 0,
+    [PickPutAwayType] INT NOT NULL DEFAULT 0,
+    [PickTypeID] INT NOT NULL DEFAULT 0,
+    [Status] INT NOT NULL DEFAULT 0,
+    [RecStatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [RMS_StorageUnit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [LocalPort] NVARCHAR(255) NULL,
+    [RemoteIPAddress] NVARCHAR(255) NULL,
+    [RemotePort] INT NOT NULL DEFAULT 0,
+    [Carriages] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [Split] INT NOT NULL DEFAULT 0,
+    [StartCarriage] INT NOT NULL DEFAULT 0,
+    [LockedCount] INT NOT NULL DEFAULT 0,
+    [CarriageLocked] INT NOT NULL DEFAULT 0,
+    [AisleOpen] INT NOT NULL DEFAULT 0,
+    [ConnectionMessage] INT NOT NULL DEFAULT 0,
+    [SecureUnit] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [RMS_StorageUnitLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StorageUnitID] INT NOT NULL DEFAULT 0,
+    [CarriageNo] INT NOT NULL DEFAULT 0,
+    [CarriageType] INT NOT NULL DEFAULT 0,
+    [AisleNo] INT NOT NULL DEFAULT 0,
+    [Available] INT NOT NULL DEFAULT 0
+)
+GO
+-- Stock orders (receipts): lines, batch details, packages, extra charges, import exceptions and pre-planned bins.
+CREATE TABLE [StockOrderLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] NVARCHAR(255) NULL,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyConfirmed] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyConfirmed] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OriginalDate] DATETIME NULL,
+    [ShippingDate] DATETIME NULL,
+    [LineStatusID] INT NOT NULL DEFAULT 0,
+    [ETADate] DATETIME NULL,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [JobNoID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [OrigStockOrderLineID] INT NOT NULL DEFAULT 0,
+    [ServiceQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ServiceID] INT NOT NULL DEFAULT 0,
+    [ServiceRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FixedServiceAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ServiceUOMID] INT NOT NULL DEFAULT 0,
+    [LineExtendedCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL,
+    [GMPurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerLineRef] NVARCHAR(255) NULL,
+    [CustomerOrderedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CustomerOrderedProductCode] NVARCHAR(255) NULL,
+    [ManualOverride] INT NOT NULL DEFAULT 0,
+    [UnitSell] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CustomerPONumber] NVARCHAR(255) NULL,
+    [CustomerProductCode] NVARCHAR(255) NULL,
+    [CustomerLineNo] NVARCHAR(255) NULL,
+    [IsReceiveZero] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockOrderBatchDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [QtyBackOrder] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyConfirmed] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyConfirmed] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [ScannedFlag] INT NOT NULL DEFAULT 0,
+    [PDAQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [IncludeSlipSheet] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockOrderPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockOrderExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargePriority] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(MAX) NULL,
+    [ManualOverride] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [AutoPopulated] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedByContext] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockOrderImportException] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [RawDataLine] NVARCHAR(255) NULL,
+    [ErrorMessage] NVARCHAR(255) NULL,
+    [FileName] NVARCHAR(255) NULL,
+    [LogWhen] DATETIME NULL,
+    [ExceptionTypeID] INT NOT NULL DEFAULT 0,
+    [IsExceptionCleared] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockOrderPrePlanning] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+-- Stock regrades and re-orders: regrade headers and lines; re-order runs, their warehouses, lines and the documents made from them.
+CREATE TABLE [StockRegrade] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RegradeNo] NVARCHAR(255) NULL,
+    [RegradeDate] DATETIME NULL,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [MFGJobID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [OnlyOwnStock] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockRegradeLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RegradeID] INT NOT NULL DEFAULT 0,
+    [LineNumber] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(255) NULL,
+    [MfgDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [OldGradeID] INT NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [NewGradeID] INT NOT NULL DEFAULT 0,
+    [SOHRegradeQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PackageID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockReOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockReOrderNo] NVARCHAR(255) NULL,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductTypeID] INT NOT NULL DEFAULT 0,
+    [ReportGroupID] INT NOT NULL DEFAULT 0,
+    [ServiceJobID] INT NOT NULL DEFAULT 0,
+    [DepartmentID] INT NOT NULL DEFAULT 0,
+    [IncludeChildDepartmentsFlag] INT NOT NULL DEFAULT 0,
+    [ProductStyleID] INT NOT NULL DEFAULT 0,
+    [IsReplenishFlag] INT NOT NULL DEFAULT 0,
+    [SourceWarehouseID] INT NOT NULL DEFAULT 0,
+    [IncludeOnlySourceAvailQty] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [IsTemplate] INT NOT NULL DEFAULT 0,
+    [TemplateID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [DateGenerated] DATETIME NULL,
+    [IncludeZeroReOrder] INT NOT NULL DEFAULT 0,
+    [ReplenishToMax] INT NOT NULL DEFAULT 0,
+    [AllocateOverMax] INT NOT NULL DEFAULT 0,
+    [UseShippingUOMFlag] INT NOT NULL DEFAULT 0,
+    [ActiveStockOnly] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockReOrderWarehouse] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockReOrderID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockReOrderLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockReOrderID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [OrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [CostPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PurchaseUOMID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ManuallyAddedLine] INT NOT NULL DEFAULT 0,
+    [StorageUOMID] INT NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [InTransitQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CommittedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OnOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MinStockLevel] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MaxStockLevel] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CalcReorder] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [StorageConversion] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [StorageQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SourceSOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SourceAvailQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OrdersOnTheWay] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [WIPQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StockReOrderDocuments] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockReOrderID] INT NOT NULL DEFAULT 0,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Stocktakes and cycle counts: departments counted, work in progress affected, cycle count summaries, categories, setup, counting days, counts and their products.
+CREATE TABLE [WMS_Department] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ParentDepartmentID] INT NOT NULL DEFAULT 0,
+    [CanContainProductFlag] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StocktakeDepartment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StocktakeID] INT NOT NULL DEFAULT 0,
+    [DepartmentID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StocktakeWIPAffected] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StocktakeID] INT NOT NULL DEFAULT 0,
+    [StocktakeLineID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [AlterQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [StocktakeCycleCountSummary] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [StocktakeID] INT NOT NULL DEFAULT 0,
+    [SystemQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CountQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [VariancePerc] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_CycleCountCategory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [MinCounts] INT NOT NULL DEFAULT 0,
+    [MinDespatches] INT NOT NULL DEFAULT 0,
+    [NumOutsideVarianceCounts] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [IsDefault] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_CycleCountSetup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CycleLength] INT NOT NULL DEFAULT 0,
+    [DefaultCategoryID] INT NOT NULL DEFAULT 0,
+    [NumMonthsAnalysis] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [UngradedOnlyFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_CycleCountDays] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [MondayFlag] INT NOT NULL DEFAULT 0,
+    [TuesdayFlag] INT NOT NULL DEFAULT 0,
+    [WednesdayFlag] INT NOT NULL DEFAULT 0,
+    [ThursdayFlag] INT NOT NULL DEFAULT 0,
+    [FridayFlag] INT NOT NULL DEFAULT 0,
+    [SaturdayFlag] INT NOT NULL DEFAULT 0,
+    [SundayFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_CycleCountHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CountNumber] NVARCHAR(255) NULL,
+    [CountDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [UngradedOnlyFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_CycleCountLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CycleCountID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Package numbers (pre-printed or generated labels for packages and pallets).
+CREATE TABLE [WMS_PackageNumber] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PackageNumber] NVARCHAR(255) NULL,
+    [BarCode] NVARCHAR(255) NULL,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PrefixID] INT NOT NULL DEFAULT 0,
+    [ReservedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Stock snapshots (storage charging), valuations, revaluations and stock cost distribution.
+CREATE TABLE [WMS_StockSnapshot] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EffectiveDate] DATETIME NULL,
+    [DateGenerated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [TotalDGPalletsCalc] INT NOT NULL DEFAULT 0,
+    [TotalDGPalletsActual] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalNonDGPalletsCalc] INT NOT NULL DEFAULT 0,
+    [TotalNonDGPalletsActual] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockSnapshotPrincipal] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockSnapshotID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [GeneratedDate] DATETIME NULL,
+    [TotalDGPalletsCalc] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalDGPalletsActual] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalNonDGPalletsCalc] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalNonDGPalletsActual] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockSnapshotDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockSnapshotID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DGFlag] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [Volume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchSOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [CalcPallets] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchPallets] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReceiptDate] DATETIME NULL,
+    [BinClassID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockSnapshotDetailPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockSnapshotID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockSnapshotSummary] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockSnapshotID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargePallets] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespPallets] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespChargePallets] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DGStorageFlag] INT NOT NULL DEFAULT 0,
+    [BinCount] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [PalletTypeID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [TotalCubic] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [BinClassID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockSnapshotExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockSnapshotID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TotalCubic] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockSnapshotTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockSnapshotID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TransactionDate] DATETIME NULL,
+    [TransactionType] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TransactionQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DocumentDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [MFGDate] DATETIME NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [ReferenceDetailLineID] INT NOT NULL DEFAULT 0,
+    [NonTraceSerialBatch] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [WMS_StockValuation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ValuationDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Lastupdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [StocktakeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockValuationDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [WIPQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [StockValuationID] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ListPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReceiptDate] DATETIME NULL
+)
+GO
+CREATE TABLE [WMS_StockValuationBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockValuationID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ReceiptDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockRevaluation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [PrevCostPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [UpdatedDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [SOHQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [NewCostPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StockDistribution] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentDate] DATETIME NULL,
+    [DistributedAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [NeedsRedistributionFlag] INT NOT NULL DEFAULT 0
+)
+GO
+-- Storage charges and consolidated charges: headers, per-day details and summaries, the service charges made from them.
+CREATE TABLE [WMS_StorageCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StorageChargeNo] NVARCHAR(255) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0,
+    [TotalBinDays] INT NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [MultipleServiceCharges] INT NOT NULL DEFAULT 0,
+    [CalculationMethod] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StorageChargeDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StorageChargeID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [BinTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeFlag] INT NOT NULL DEFAULT 0,
+    [ChargeByStorageUOMID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StorageChargeSummary] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StorageChargeID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [BinTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [NumBins] INT NOT NULL DEFAULT 0,
+    [ChargeQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeByStorageUOMID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_StorageCharge_ServiceCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StorageChargeID] INT NOT NULL DEFAULT 0,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ConsolCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChargeNo] NVARCHAR(255) NULL,
+    [FromDate] DATETIME NULL,
+    [ToDate] DATETIME NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ConsolChargeDoc] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsolChargeID] INT NOT NULL DEFAULT 0,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ConsolChargeSummary] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ConsolChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
 -- (issue 14 writes here)
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
