@@ -5045,7 +5045,7 @@ GO
 CREATE TABLE [BarcodeNumber] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Barcode] NVARCHAR(255) NULL,
-    [WhenGenerated] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [WhenGenerated] DATETIME NULL
 )
 GO
 CREATE TABLE [BarCodeInfo] (
@@ -5283,7 +5283,16 @@ CREATE TABLE [WMS_WHArea_ML] (
     [Description] NVARCHAR(255) NULL
 )
 GO
--- Containers and their product lines (shared with manufacturing).
+-- Containers and their product lines, and the containers a batch card uses (shared with manufacturing).
+CREATE TABLE [FML_BatchCardContainer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0,
+    [Qty] INT NOT NULL DEFAULT 0,
+    [QtyCompleted] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
 CREATE TABLE [FML_Container] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(255) NULL,
@@ -6039,6 +6048,75 @@ CREATE TABLE [WMS_ConsolChargeSummary] (
 )
 GO
 -- (issue 14 writes here)
+-- The stock order statuses (NumField1 holds StockOrderStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'REC', 'Receipted', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'CAN', 'Cancelled', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'PAR', 'Part received', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'EXC', 'Exception', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'HLD', 'On hold', 6)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'PPU', 'Pending pickup', 7)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'PCN', 'Pickup cancelled', 8)
+GO
+-- The package number statuses (NumField1 holds ePackageNumberStatus). Package numbers store the status row's ID,
+-- and their callers read it from the row's TextField1 or Code, which hold that ID.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PACKAGE_NUMBER_STATUS', 'Available', 'Available', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PACKAGE_NUMBER_STATUS', 'Reserved', 'Reserved', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PACKAGE_NUMBER_STATUS', 'Used', 'Used', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PACKAGE_NUMBER_STATUS', 'Void', 'Void', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PACKAGE_NUMBER_STATUS', 'Cancelled', 'Cancelled', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PACKAGE_NUMBER_STATUS', 'Deconstructed', 'Deconstructed', 6)
+GO
+UPDATE [Param] SET [Code] = CAST([ID] AS NVARCHAR(20)), [TextField1] = CAST([ID] AS NVARCHAR(20)) WHERE [Param] = 'PACKAGE_NUMBER_STATUS'
+GO
+-- Stored statements of stock orders: the lines of an order (%StockOrderID%) with their product, unit and tax
+-- details, their batch details with the package number of each, and the bins pre-planned for each line.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdStockOrderProduct',
+'SELECT [StockOrderLine].*, 0 AS [QtyBackOrder], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode],
+ ISNULL([Product].[TraceabilityID], 0) AS [TraceabilityID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID],
+ ISNULL([TaxParam].[NumField1], 0) AS [TaxPercentage], ISNULL([TaxParam].[Code], '''') AS [TaxCode],
+ ISNULL([ProductUOMParam].[Code], '''') AS [ProductUOMCode], ISNULL([ProductUOM].[ConversionQty], 0) AS [UOMConvQty],
+ ISNULL([ProductUOM].[Weight], 0) AS [ProductWeight], ISNULL([ProductUOM].[Volume], 0) AS [ProductVolume]
+ FROM [StockOrderLine]
+ LEFT JOIN [Product] ON [Product].[ID] = [StockOrderLine].[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [StockOrderLine].[ProductUOMID]
+ LEFT JOIN [Param] AS [ProductUOMParam] ON [ProductUOMParam].[ID] = [ProductUOM].[UOMID]
+ LEFT JOIN [Param] AS [TaxParam] ON [TaxParam].[ID] = [StockOrderLine].[TaxID]
+ WHERE [StockOrderLine].[StockOrderID] = %StockOrderID%', '[StockOrderLine].[ID]', 'Stock order lines')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdStockOrderBatches',
+'SELECT [StockOrderBatchDetail].*, [StockOrderBatchDetail].[QtyReceived] AS [OrigQtyReceived],
+ ISNULL([WMS_Package].[PackageNumberID], 0) AS [PackageNumberID], ISNULL([WMS_Package].[PalletNo], '''') AS [PalletNo],
+ ISNULL([GradeParam].[Code], '''') AS [GradeCode], ISNULL([WMS_BinLocation].[Code], '''') AS [BinLocationCode]
+ FROM [StockOrderBatchDetail]
+ LEFT JOIN [WMS_Package] ON [WMS_Package].[ID] = [StockOrderBatchDetail].[PackageID]
+ LEFT JOIN [Param] AS [GradeParam] ON [GradeParam].[ID] = [StockOrderBatchDetail].[GradeID]
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderBatchDetail].[BinLocationID]
+ WHERE [StockOrderBatchDetail].[StockOrderID] = %StockOrderID%', '[StockOrderBatchDetail].[ID]', 'Stock order batch details')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdStockOrderPrePlanningLines',
+'SELECT [StockOrderPrePlanning].[ID], [StockOrderPrePlanning].[StockOrderLineID], [StockOrderPrePlanning].[BinLocationID],
+ [StockOrderPrePlanning].[Qty] AS [QtyPreBooked], [StockOrderLine].[ProductID],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode]
+ FROM [StockOrderPrePlanning]
+ INNER JOIN [StockOrderLine] ON [StockOrderLine].[ID] = [StockOrderPrePlanning].[StockOrderLineID]
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderPrePlanning].[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ WHERE [StockOrderLine].[StockOrderID] = %StockOrderID%', '[StockOrderPrePlanning].[ID]', 'Stock order pre-planned bins')
+GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====

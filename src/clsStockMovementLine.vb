@@ -507,8 +507,9 @@ Public Class clsStockMovementLine
                         .BatchDetailLines(j).ProductID = lProductID
 
                         dcStockMovementQty = .BatchDetailLines(j).TransferQty
-                        ' Batch quantities are converted with the parent line's UOMID, as the
-                        ' batch details carry no unit of their own here.
+                        ' Batch quantities are in the parent line's UOMID, which each batch
+                        ' detail takes as its own for SaveStockMovementBatches to convert.
+                        .BatchDetailLines(j)._UOMID = .UOMID
                         dcStockOnHandQty = clsUnitOfMeasure.GetStockOnHandUOMQty(.UOMID, dcStockMovementQty, typConnection)
 
                         .BatchDetailLines(j).SOHQuantity = dcStockOnHandQty

@@ -743,13 +743,13 @@ Public Class clsUpdateProductCosts
 		Try
 
 			Dim defDefaulValue As clsDefaultValueVar = New clsDefaultValueVar(typConnection, "PRODUCT_COST")
-			If Val(defDefaulValue.GetValue("NEVER_AUTOMATE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsParamVar.GetID(typConnection, "YESNO", YesNoType.Yes, ManageParameters.ReturnTypes.Code, False) Then
+			If Val(defDefaulValue.GetValue("NEVER_AUTOMATE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsParamVar.GetID(typConnection, "YESNO", YesNoType.Yes, ManageParameters.ReturnTypes.NumField1, False) Then
 				Exit Try
 			End If
 			If Not clsModulesInstalled.IsModuleInst(enumLANTAVIAModules.MFG, typConnection, False) Then Exit Try
 
 			defDefaulValue = New clsDefaultValueVar(typConnection, "MFG_COST_UPDATE")
-			If CLng(Val(defDefaulValue.GetValue("DEFAULT_METHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue))) <> clsParamVar.GetID(typConnection, "MFG_COST_UPDATE_GROUPS", clsMFG_Formula.MFG_COST_UPDATE_GROUPS_Enum.RUN_COST_UPDATE, ManageParameters.ReturnTypes.Code, False) Then
+			If CLng(Val(defDefaulValue.GetValue("DEFAULT_METHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue))) <> clsParamVar.GetID(typConnection, "MFG_COST_UPDATE_GROUPS", clsMFG_Formula.MFG_COST_UPDATE_GROUPS_Enum.RUN_COST_UPDATE, ManageParameters.ReturnTypes.NumField1, False) Then
 				Exit Try
 			End If
 

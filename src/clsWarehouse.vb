@@ -306,16 +306,23 @@ Public Class clsWarehouse
                 End If
                 sSQL &= "SET @WarehouseID = @@IDENTITY " & vbNewLine
 
-                ' add the Emails
-                sSQL &= SaveEmails(typWarehouse, typConnection) & vbNewLine
-                ' Save the telephone numbers.
-                sSQL &= SaveTelephoneNumbers(typWarehouse, typConnection) & vbNewLine
-
                 If typWarehouse._ImageHasChanged Then
                     bOK = typConnection.dbcConnector.ExecTransaction(sSQL, hshImage)
                 Else
                     bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
                 End If
+            End If
+
+            ' The new warehouse's ID is read straight after its insert, before its emails and
+            ' telephones are inserted, so the targets below are saved under it.
+            If bOK Then
+                typWarehouse.ID = typConnection.dbcConnector.Identity()
+                sSQL = "DECLARE @WarehouseID AS BIGINT " & vbNewLine & "SET @WarehouseID = " & typWarehouse.ID & vbNewLine
+                ' add the Emails
+                sSQL &= SaveEmails(typWarehouse, typConnection) & vbNewLine
+                ' Save the telephone numbers.
+                sSQL &= SaveTelephoneNumbers(typWarehouse, typConnection) & vbNewLine
+                bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
             End If
 
             If bOK Then

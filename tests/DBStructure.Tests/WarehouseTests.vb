@@ -17,12 +17,15 @@ Public Class WarehouseTests
         typWarehouse.Address.Address = "5 Dock Road"
         typWarehouse.Address.Suburb = "Botany"
         typWarehouse.Address.Postcode = "2019"
+        typWarehouse.WarehouseTargets.Add(New cls_WMS_WarehouseTargets With {.TargetMonth = 3, .AvgPerSale = 25, .ItemsPerTxn = 2, .StoreTarget = 9000})
 
         Assert.True(clsWarehouse.InsertWarehouse(typWarehouse, typConnection))
         Dim lWarehouseID As Long = clsWarehouse.GetWarehouse(typConnection, " WHERE [Code] = 'MAIN'", True).ID
         Dim typRead As cls_WMS_Warehouse = clsWarehouse.GetWarehouse(typConnection, lWarehouseID)
 
         Assert.True(lWarehouseID > 0)
+        Assert.Equal(lWarehouseID, typWarehouse.ID)
+        Assert.Equal(9000.0, clsWarehouseTargets.GetWMS_WarehouseTargets(" WHERE [WarehouseID] = " & lWarehouseID, typConnection).StoreTarget)
         Assert.Equal("Main warehouse", typRead.Description)
         Assert.Equal("Pat", typRead.ContactPerson)
         Assert.Equal("Botany", typRead.Address.Suburb)
@@ -138,6 +141,9 @@ Public Class WarehouseTests
         Assert.Equal(10D, clsStockAdjustment.GetProductSOHQty(0, typProduct.ID, lWarehouseID, typConnection))
         Assert.Equal("1", typConnection.dbcConnector.GetDataSet("SELECT [IsProcessed] FROM [WMS_StockTransaction] WHERE [ID] = " & typTransaction.ID).Tables(0).Rows(0)(0).ToString())
         Assert.Equal(2.5, clsStockAdjustmentLine.GetWMS_StockAdjustmentLine(" WHERE [StockAdjustmentID] = " & typAdjustment.ID, typConnection).ProductCost)
+        Dim typReadTransaction As cls_WMS_StockTransaction = clsStockTransaction.GetWMS_StockTransaction(typTransaction.ID, typConnection)
+        Assert.Equal("Count fix", typReadTransaction.Reference)
+        Assert.Equal(10D, CDec(typReadTransaction.Qty))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -193,6 +199,22 @@ Public Class WarehouseTests
     End Sub
 
     <Fact>
+    Public Sub APendingStockMovementReservesTheStockInItsSourceBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        Dim lBatchBinID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0))
+        Dim typMovement As cls_StockMovement = MovementFromAToB(lIDs, 4)
+        typMovement.StockMovementLines(0).BatchDetailLines(0).FromProdWHBatchBinID = lBatchBinID
+
+        Assert.True(clsStockMovement.InsertStockMovement(typMovement, True, False, typConnection))
+
+        Assert.Equal(4D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+        Assert.Equal(10D, BinStock(typConnection, lIDs(1)))
+        Assert.Equal(4D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQuantity] FROM [StockMovementBatchDetail] WHERE [StockMovementID] = " & typMovement.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub MovingMoreThanTheBinHoldsIsRefusedAndUndone()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenInBinA(typConnection)
@@ -202,6 +224,46 @@ Public Class WarehouseTests
         Assert.Contains("StockMovement_1", typConnection.chlHandler.GetMessageHistory())
         Assert.Equal(10D, BinStock(typConnection, lIDs(1)))
         Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockMovement]").Tables(0).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrderIsNumberedKeepsItsLinesAndPutsTheirQuantityOnOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today, .CustomerReference = "Inbound 7"}
+        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
+
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Dim typRead As cls_StockOrder = clsStockOrder.GetStockOrder(typOrder.ID, typConnection)
+
+        Assert.Equal("Inbound 7", typRead.CustomerReference)
+        Assert.Equal(6.0, typRead.StockOrderLines.Single().SOHQtyOrdered)
+        Assert.Equal(6D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [OnOrderQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lIDs(3)).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APackageSavedForAReceiptTakesItsNumberKeepsItsLineAndIsLinkedToTheReceipt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        Dim typNumber As New cls_WMS_PackageNumber With {.PackageNumber = "PAL0001", .BarCode = "00093000000001", .StatusID = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection))}
+        Assert.True(clsPackageNumber.InsertWMS_PackageNumber(typNumber, typConnection))
+        Dim typPackage As New cls_WMS_Package With {.PalletNo = "PAL0001", .Barcode = "00093000000001", .PackageNumberID = typNumber.ID, .WarehouseID = lIDs(0),
+            .BinLocationID = lIDs(1), .ProductID = lIDs(3), .DateEntered = Today}
+        typPackage.PackageLines.Add(New cls_WMS_PackageLine With {.ProductID = lIDs(3), .Quantity = 10, ._BinLocationID = lIDs(1), ._OrigPalletLineQuantity = 10})
+
+        Assert.True(clsPackage.SavePackages(New List(Of cls_WMS_Package) From {typPackage}, 12, ePackageDocType.StockReceipt, typConnection, Today))
+        Dim typRead As cls_WMS_Package = clsPackage.GetWMS_Package(typConnection, typPackage.ID, True, True)
+        Dim typReadNumber As cls_WMS_PackageNumber = clsPackageNumber.GetWMS_PackageNumber(typNumber.ID, typConnection)
+
+        Assert.Equal("00093000000001", typRead.Barcode)
+        Assert.Equal(lIDs(1), typRead.BinLocationID)
+        Assert.Equal(10.0, typRead.PackageLines.Single().Quantity)
+        Assert.Equal(typPackage.ID, typReadNumber.PackageID)
+        Assert.Equal(ePackageNumberStatus.Used, clsPackageNumberStatusVar.GetEnumValue(typReadNumber.StatusID, typConnection))
+        Assert.Equal(typPackage.ID, CLng(typConnection.dbcConnector.GetDataSet("SELECT [PackageID] FROM [StockOrderPackage] WHERE [StockOrderID] = 12").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class

@@ -1,0 +1,32 @@
+''' <summary>Asset (AMS) jobs on the stand-in database: asset products, assets, their transfer and disposal.</summary>
+Public Class AssetTests
+
+    <Fact>
+    Public Sub AnAssetIsNumberedTransferredAndDisposedWithATransactionForEachStep()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For nType As Integer = 1 To 6
+            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
+        Next
+        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
+        Assert.True(clsAMS_Product.InsertAMS_Product(New cls_AMS_Product With {.Code = "LAPTOP", .Description = "Laptop", .Brand = "Acme"}, typConnection))
+        Dim typProduct As cls_AMS_Product = clsAMS_Product.GetAMS_Product(" WHERE [AMS_Product].[Code] = 'LAPTOP'", typConnection)
+        Dim typAsset As New cls_AMS_Asset With {.ProductID = typProduct.ID, .LocationID = 3, .PurchaseDate = Today, .PurchaseCost = 1200, .Notes = "Sales team"}
+
+        Assert.True(clsAsset.InsertAMS_Asset(typAsset, typConnection))
+        typAsset.LocationID = 8
+        Assert.True(clsAsset.UpdateAMS_AssetTransfer(typAsset, typConnection))
+        typAsset.DisposalDate = Today
+        typAsset.DisposalValue = 100
+        Assert.True(clsAsset.UpdateAMS_AssetDisposal(typAsset, New List(Of Long), typConnection))
+        Dim typRead As cls_AMS_Asset = clsAsset.GetAMS_Asset(typAsset.ID, typConnection)
+
+        Assert.Equal("Acme", typProduct.Brand)
+        Assert.Equal("AS0001", typRead.AssetNo)
+        Assert.Equal(8L, typRead.LocationID)
+        Assert.Equal(100.0, typRead.DisposalValue)
+        Assert.True(typRead._Disposed)
+        Assert.Equal(3, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [AMS_Transaction] WHERE [AssetID] = " & typAsset.ID).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
