@@ -99,4 +99,63 @@ Public Class ProductTests
         Assert.False(clsContainer.IsExist_FML_ContainerCode("DRUM200", typContainer.ID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+
+    <Fact>
+    Public Sub ABinClassIsSavedFoundByCodeAndItsCodeIsTaken()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Assert.True(clsBinClass.InsertWMS_BinClass(New cls_WMS_BinClass With {.Code = "PALLET", .Description = "Pallet racking", .Height = 1.8, .Weight = 1000, .MaximumProducts = 2}, typConnection))
+        Dim typRead As cls_WMS_BinClass = clsBinClass.GetWMS_BinClass(" WHERE [Code] = 'PALLET'", typConnection)
+
+        Assert.Equal("Pallet racking", typRead.Description)
+        Assert.Equal(1000.0, typRead.Weight)
+        Assert.True(clsBinClass.IsExist_BinClass("PALLET", typConnection))
+        Assert.False(clsBinClass.IsExist_BinClass("PALLET", typConnection, typRead.ID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APrincipalsPickMethodsAreReplacedInRankingOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstOld As New List(Of cls_PickMethodPriority) From {New cls_PickMethodPriority With {.PickMethodEnum = EnumPickMethod.PickFace, .Ranking = 1, .PrincipalID = 4}}
+        Dim lstNew As New List(Of cls_PickMethodPriority) From {
+            New cls_PickMethodPriority With {.PickMethodEnum = EnumPickMethod.DateUseBy, .Ranking = 2, .PrincipalID = 4},
+            New cls_PickMethodPriority With {.PickMethodEnum = EnumPickMethod.FIFO, .Ranking = 1, .PrincipalID = 4}}
+
+        Assert.True(clsPickMethodPriority.SavePickMethodPriorities(lstOld, 4, typConnection))
+        Assert.True(clsPickMethodPriority.SavePickMethodPriorities(lstNew, 4, typConnection))
+        Dim dtsRead As DataSet = clsPickMethodPriority.GetPickMethodPriorities(" WHERE [PrincipalID] = 4", typConnection, " ORDER BY [Ranking]")
+
+        Assert.Equal(2, dtsRead.Tables(0).Rows.Count)
+        Assert.Equal(CInt(EnumPickMethod.FIFO), CInt(dtsRead.Tables(0).Rows(0)("PickMethodEnum")))
+        Assert.Equal(EnumPickMethod.DateUseBy, clsPickMethodPriority.GetPickMethodPriority(" WHERE [PrincipalID] = 4 AND [Ranking] = 2 ", typConnection).PickMethodEnum)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsWebsitesAreReplacedByTheSavedList()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstFirst As New List(Of cls_ProductWebsite) From {New cls_ProductWebsite With {.ProductID = 9, .WebsiteID = 1}, New cls_ProductWebsite With {.ProductID = 9, .WebsiteID = 2}}
+
+        Assert.True(clsProductWebsite.SaveProductWebsitesForProduct(9, lstFirst, typConnection))
+        Assert.True(clsProductWebsite.SaveProductWebsitesForProduct(9, New List(Of cls_ProductWebsite) From {New cls_ProductWebsite With {.ProductID = 9, .WebsiteID = 3}}, typConnection))
+
+        Dim lstRead As List(Of cls_ProductWebsite) = clsProductWebsite.GetProductWebsiteList(" WHERE [ProductID] = 9", typConnection)
+        Assert.Equal(3, lstRead.Single().WebsiteID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductWarehouseKeepsOnePickFaceThatASecondSaveUpdates()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Assert.True(clsProdWHPickFace.SaveProdWHPickFace(New cls_WMS_ProdWHPickFace With {.ProductWarehouseID = 12, .BinLocationID = 3, .MinQuantity = 5, .MaxQuantity = 50}, typConnection))
+        Assert.True(clsProdWHPickFace.SaveProdWHPickFace(New cls_WMS_ProdWHPickFace With {.ProductWarehouseID = 12, .BinLocationID = 4, .MinQuantity = 10, .MaxQuantity = 80}, typConnection))
+
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHPickFace] WHERE [ProductWarehouseID] = 12").Tables(0).Rows.Count)
+        Dim typRead As cls_WMS_ProdWHPickFace = clsProdWHPickFace.GetWMS_ProdWHPickFace("WHERE ProductWarehouseID = 12", typConnection)
+        Assert.Equal(4L, typRead.BinLocationID)
+        Assert.Equal(80.0, typRead.MaxQuantity)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 End Class

@@ -175,4 +175,51 @@ Public Class StockCountTests
         Assert.Contains("clsPalletLoad_6", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ACycleCountIsNumberedTakesEachProductOnceAndGoesInactiveWhenEmptied()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "CYCLE_COUNT_NUMBER", "WMS_CycleCountHeader", "CountNumber", "CC")
+        Dim typCount As New cls_WMS_CycleCountHeader With {.CountDate = Today, .WarehouseID = 2}
+        typCount.CycleCountLines.Add(New cls_WMS_CycleCountLine With {.ProductID = 7})
+
+        Assert.True(clsCycleCountHeader.InsertWMS_CycleCountHeader(typCount, typConnection))
+        Assert.True(clsCycleCountHeader.AddProductLine(typCount.ID, 8, 0, typConnection))
+        Assert.True(clsCycleCountHeader.AddProductLine(typCount.ID, 8, 0, typConnection))
+
+        Assert.Equal("CC0001", clsCycleCountHeader.GetWMS_CycleCountHeader(typCount.ID, typConnection).CountNumber)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_CycleCountLine] WHERE [CycleCountID] = " & typCount.ID).Tables(0).Rows.Count)
+        Assert.True(clsCycleCountHeader.RemoveProductsFromCount(typCount.ID, New List(Of Long) From {7, 8}, typConnection))
+        Assert.Equal(DBConnector.YesNoType.No, clsCycleCountHeader.GetWMS_CycleCountHeader(typCount.ID, typConnection).Active)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ANewDefaultCycleCountCategoryTakesTheDefaultFromThePrincipalsOtherCategory()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFirst As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .PrincipalID = 3, .MinCounts = 12, .IsDefault = 1}
+        Dim typSecond As New cls_WMS_CycleCountCategory With {.Code = "B", .Description = "Slow movers", .PrincipalID = 3, .MinCounts = 2, .IsDefault = 1}
+
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typFirst, typConnection))
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typSecond, typConnection))
+
+        Assert.Equal(0, CInt(clsCycleCountCategory.GetWMS_CycleCountCategory(typFirst.ID, typConnection).IsDefault))
+        Assert.Equal(1, CInt(clsCycleCountCategory.GetWMS_CycleCountCategory(typSecond.ID, typConnection).IsDefault))
+        Assert.Equal(12, clsCycleCountCategory.GetWMS_CycleCountCategory(typFirst.ID, typConnection).MinCounts)
+        Assert.True(clsCycleCountCategory.IsExist_WMS_CycleCountCategory("B", 3, typConnection))
+        Assert.False(clsCycleCountCategory.IsExist_WMS_CycleCountCategory("B", 3, typConnection, typSecond.ID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStocktakesDepartmentsAreSavedAgainstIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typStocktake As New cls_Stocktake With {.ID = 21}
+        typStocktake.DepartmentIDs.AddRange({5L, 6L})
+
+        Assert.True(clsStocktakeDepartment.SaveStocktakeDepartments(typStocktake, typConnection))
+
+        Assert.Equal({5, 6}, clsStocktakeDepartment.GetStocktakeDepartmentList(" WHERE [StocktakeID] = 21", typConnection).Select(Function(d) d.DepartmentID).OrderBy(Function(d) d).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -1,0 +1,125 @@
+''' <summary>Stock jobs on the stand-in database: regrades and re-order runs.</summary>
+Public Class StockTests
+
+    ''' <summary>A warehouse with bin A-01 holding 10 of an ungraded product counted in each. Returns {warehouse, bin, product, batch bin}.</summary>
+    Private Shared Function SeedTenUngraded(typConnection As clsConnectionVars) As Long()
+        Dim lIDs(3) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH5', 'Fifth warehouse')"))
+            lIDs(0) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (@WarehouseID, 'A-01', 'Aisle A')", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
+            lIDs(1) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('APPLE', 'Apple')"))
+            lIDs(2) = .Identity
+            Dim colStock As New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty]) VALUES (@ProductID, @WarehouseID, 10)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatch] ([ProductID], [WarehouseID], [SOHQty]) VALUES (@ProductID, @WarehouseID, 10)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 10)", colStock))
+            lIDs(3) = .Identity
+        End With
+        Return lIDs
+    End Function
+
+    Private Shared Function BinStockOfGrade(typConnection As clsConnectionVars, lProductID As Long, lGradeID As Long) As Decimal
+        Dim dtsData As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ProductID] = " & lProductID & " AND [GradeID] = " & lGradeID)
+        Return CDec(dtsData.Tables(0).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub ARegradeIsNumberedAndMovesStockToTheNewGrade()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        Dim lSecondsID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GRADE", "SECONDS", 2)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_REGRADE", "StockRegrade", "RegradeNo", "RG")
+        Dim typRegrade As New cls_StockRegrade With {.RegradeDate = Today, .WarehouseID = lIDs(0), .Notes = "Bruised"}
+        typRegrade.StockRegradeLines.Add(New cls_StockRegradeLine With {.LineNumber = 1, .ProductID = lIDs(2), .BinLocationID = lIDs(1), .SOHQty = 10,
+            .SOHRegradeQty = 4, .NewGradeID = lSecondsID, ._WMS_WBatchBinID = lIDs(3), ._WMS_SOHQty = 10, ._SaveLine = True})
+        Dim bAllLinesSaved As Boolean
+
+        Assert.True(clsStockRegrade.SaveStockRegrade(typRegrade, bAllLinesSaved, typConnection))
+
+        Assert.True(bAllLinesSaved)
+        Assert.Equal("RG0001", typRegrade.RegradeNo)
+        Assert.Equal("Bruised", clsStockRegrade.GetStockRegrade(typRegrade.ID, typConnection).Notes)
+        Assert.Equal(6D, BinStockOfGrade(typConnection, lIDs(2), 0))
+        Assert.Equal(4D, BinStockOfGrade(typConnection, lIDs(2), lSecondsID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ARegradeOfStockThatChangedSinceItWasReadSavesNoLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_REGRADE", "StockRegrade", "RegradeNo", "RG")
+        Dim typRegrade As New cls_StockRegrade With {.RegradeDate = Today, .WarehouseID = lIDs(0)}
+        typRegrade.StockRegradeLines.Add(New cls_StockRegradeLine With {.ProductID = lIDs(2), .BinLocationID = lIDs(1), .SOHRegradeQty = 4, .NewGradeID = 9,
+            ._WMS_WBatchBinID = lIDs(3), ._WMS_SOHQty = 12, ._SaveLine = True})
+        Dim bAllLinesSaved As Boolean
+
+        Assert.True(clsStockRegrade.SaveStockRegrade(typRegrade, bAllLinesSaved, typConnection))
+
+        Assert.False(bAllLinesSaved)
+        Assert.Equal(10D, BinStockOfGrade(typConnection, lIDs(2), 0))
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockRegradeLine]").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReOrderRunIsNumberedWithItsLinesWarehousesAndDocuments()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_REORDER", "StockReOrder", "StockReOrderNo", "RO")
+        Dim typReOrder As New cls_StockReOrder With {.Description = "Weekly top-up", .WarehouseID = 2, .SupplierID = 6}
+        typReOrder.StockReOrderLines = {New cls_StockReOrderLine With {.ProductID = 7, .OrderQty = 24, .SupplierID = 6, .WarehouseID = 2}}
+        typReOrder.Warehouses.Add(New cls_StockReOrderWarehouse With {.WarehouseID = 2})
+        typReOrder.MultipleDocuments.Add(New cls_StockReOrderDocuments With {.DocumentID = 31, .DocumentTypeID = 4})
+
+        Assert.True(clsStockReOrder.InsertStockReOrder(typReOrder, typConnection, False))
+        Dim typRead As cls_StockReOrder = clsStockReOrder.GetStockReOrder(typReOrder.ID, typConnection)
+
+        Assert.Equal("RO0001", typRead.StockReOrderNo)
+        Assert.Equal("Weekly top-up", typRead.Description)
+        Assert.Equal(24D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [OrderQty] FROM [StockReOrderLine] WHERE [StockReOrderID] = " & typReOrder.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal(2L, clsStockReOrderWarehouse.GetStockReOrderWarehouse(" WHERE [StockReOrderID] = " & typReOrder.ID, typConnection).WarehouseID)
+        Assert.Equal(31L, clsStockReOrderDocuments.GetStockReOrderDocuments(" WHERE [StockReOrderDocuments].[StockReOrderID] = " & typReOrder.ID, typConnection).DocumentID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ACostChangeIsRevaluedInEachWarehouseHoldingStockAndAwaitsDistribution()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty], [Active]) VALUES (7, 1, 20, 1)"))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty], [Active]) VALUES (7, 2, 0, 1)"))
+        End With
+        Dim typChange As New cls_WMS_StockRevaluation With {.ProductID = 7, .PrevCostPrice = 2, .NewCostPrice = 2.5, .UpdatedDate = Today, .PurchaseOrderID = 15}
+
+        Assert.True(clsWMS_StockRevaluation.InsertStockRevaluationForAllWarehouses(typChange, typConnection))
+        Dim lstRead As List(Of cls_WMS_StockRevaluation) = clsWMS_StockRevaluation.GetWMS_StockRevaluationList(" WHERE [WMS_StockRevaluation].[ProductID] = 7", typConnection, True)
+
+        Assert.Equal(1L, lstRead.Single().WarehouseID)
+        Assert.Equal(20.0, lstRead.Single().SOHQty)
+        Assert.Equal(2.5, lstRead.Single().NewCostPrice)
+        Assert.True(lstRead.Single()._NeedsDistribution)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStorageChargeIsNumberedKeepsItsDaysAndSummaryAndSetsThePrincipalsLastChargeDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "STORAGE_CHARGE", "WMS_StorageCharge", "StorageChargeNo", "STC")
+        Dim typCharge As New cls_WMS_StorageCharge With {.PrincipalID = 3, .WarehouseID = 2, .StartDate = New Date(2024, 3, 1), .EndDate = New Date(2024, 3, 31), .ChargeTotal = 93}
+        typCharge.StorageChargeDetail.Add(New cls_WMS_StorageChargeDetail With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .BinLocationID = 5, .ProductID = 7, .Qty = 1, .ChargeQty = 1, .ChargeRate = 3})
+        typCharge.StorageChargeSummary.Add(New cls_WMS_StorageChargeSummary With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .NumBins = 1, .ChargeQty = 31, .ChargeRate = 3, .ChargeTotal = 93})
+
+        Assert.True(clsStorageCharge.InsertWMS_StorageCharge(typCharge, False, typConnection))
+        Dim typRead As cls_WMS_StorageCharge = clsStorageCharge.GetWMS_StorageCharge(typCharge.ID, typConnection)
+
+        Assert.Equal("STC0001", typCharge.StorageChargeNo)
+        Assert.Equal(93.0, CDbl(typRead.ChargeTotal))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_StorageChargeDetail] WHERE [StorageChargeID] = " & typCharge.ID).Tables(0).Rows.Count)
+        Assert.Equal(93D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ChargeTotal] FROM [WMS_StorageChargeSummary] WHERE [StorageChargeID] = " & typCharge.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal(New Date(2024, 3, 31), clsStorageCharge.GetLastChargeDate(3, typConnection).Date)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
