@@ -5775,7 +5775,7 @@ CREATE TABLE [WMS_PackageNumber] (
     [ReservedUserID] INT NOT NULL DEFAULT 0
 )
 GO
--- Stock snapshots (storage charging), valuations, revaluations and stock cost distribution.
+-- Stock snapshots (storage charging), valuations (with the list prices they read), revaluations and stock cost distribution.
 CREATE TABLE [WMS_StockSnapshot] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [EffectiveDate] DATETIME NULL,
@@ -5891,6 +5891,14 @@ CREATE TABLE [WMS_StockSnapshotTransaction] (
     [PackageID] INT NOT NULL DEFAULT 0,
     [ReferenceDetailLineID] INT NOT NULL DEFAULT 0,
     [NonTraceSerialBatch] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [ProductPriceLevel] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [PriceLevelID] INT NOT NULL DEFAULT 0,
+    [EffectiveDate] DATETIME NULL,
+    [Price] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [WMS_StockValuation] (
@@ -6048,22 +6056,22 @@ CREATE TABLE [WMS_ConsolChargeSummary] (
 )
 GO
 -- (issue 14 writes here)
--- The stock order statuses (NumField1 holds StockOrderStatus).
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'ENT', 'Entered', 1)
+-- The stock order statuses (NumField1 and Value hold StockOrderStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'ENT', 'Entered', 1, '1')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'REC', 'Receipted', 2)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'REC', 'Receipted', 2, '2')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'CAN', 'Cancelled', 3)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'CAN', 'Cancelled', 3, '3')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'PAR', 'Part received', 4)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'PAR', 'Part received', 4, '4')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'EXC', 'Exception', 5)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'EXC', 'Exception', 5, '5')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'HLD', 'On hold', 6)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'HLD', 'On hold', 6, '6')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'PPU', 'Pending pickup', 7)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'PPU', 'Pending pickup', 7, '7')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCK_ORDER_STATUS', 'PCN', 'Pickup cancelled', 8)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'PCN', 'Pickup cancelled', 8, '8')
 GO
 -- The package number statuses (NumField1 holds ePackageNumberStatus). Package numbers store the status row's ID,
 -- and their callers read it from the row's TextField1 or Code, which hold that ID.

@@ -158,4 +158,40 @@ Public Class ProductTests
         Assert.Equal(80.0, typRead.MaxQuantity)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+
+    <Fact>
+    Public Sub AProductStyleMakesAProductForEachSizeNamedByTheStylesFormats()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lSmallID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "S", 0)
+        Dim lLargeID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "L", 0)
+        Dim typStyle As New cls_Product With {.Code = "TEE", .LongDescription = "T-shirt", ._ProductStyleCodeFormat = "<<STYLE_CODE>>-<<SIZE_CODE>>", ._ProductStyleDescriptionFormat = "<<STYLE_DESCRIPTION>> <<SIZE_CODE>>"}
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSmallID})
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lLargeID})
+
+        Assert.True(clsProductStyle.InsertProductStyle(typStyle, typConnection, False))
+
+        Assert.Equal("T-shirt", clsProductStyle.GetProductStyle(typStyle.ID, typConnection).Description)
+        Dim typLarge As cls_Product = clsProduct.GetProduct(typConnection, typStyle.ProductStyleLines(1).ProductID)
+        Assert.Equal("TEE-L", typLarge.Code)
+        Assert.Equal("T-shirt L", typLarge.LongDescription)
+        Assert.Equal(typStyle.ID, typLarge.ProductStyleID)
+        Assert.True(clsProductStyle.IsExist_ProductStyle("TEE", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APrincipalsProductFieldDefaultsAreSavedAndLoadedWithTheirField()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFieldID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_FIELD", "PRODUCT_GROUP", 5)
+        Dim typPrincipal As New cls_WMS_Principal With {.ID = 3}
+        typPrincipal.ProductDefaultValues.Add(New cls_WMS_PrincipalProdFieldDefault With {.FieldID = lFieldID, .ValueID = 44})
+
+        Assert.True(clsPrincipalProdFieldDefault.SavePrincipalProductDefaults(typPrincipal, typConnection))
+        Dim typLoaded As New cls_WMS_Principal With {.ID = 3}
+        clsPrincipalProdFieldDefault.LoadProductDefaults(typLoaded, typConnection)
+
+        Assert.Equal(44L, typLoaded.ProductDefaultValues.Single().ValueID)
+        Assert.Equal(5, CInt(typLoaded.ProductDefaultValues.Single()._FieldEnum))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 End Class

@@ -122,4 +122,38 @@ Public Class StockTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AConsolidatedChargeSumsThePricedReceiptsServicesAndMarksThemProcessed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFinStatus(4) As Long
+        For nStatus As Integer = 1 To 4
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_FIN_STATUS', @Code, @Code, @Num, @Value)",
+                                                           New Hashtable From {{"@Code", "F" & nStatus}, {"@Num", nStatus}, {"@Value", CStr(nStatus)}}))
+            lFinStatus(nStatus) = typConnection.dbcConnector.Identity
+        Next
+        TestDatabase.AddAutoNumber(typConnection, "WMS_CONSOL_CHARGE", "WMS_ConsolCharge", "ChargeNo", "CH")
+        Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
+        Dim lOrderID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('BOX', 'Box')"))
+            Dim colOrder As New Hashtable From {{"@ProductID", .Identity}, {"@StatusID", lReceiptedID}, {"@FinStatusID", lFinStatus(2)}, {"@ReceiptDate", New Date(2024, 5, 10)}}
+            Assert.True(.ExecSQL("INSERT INTO [StockOrder] ([OrderNo], [BackOrderNo], [PrincipalID], [WarehouseID], [StatusID], [FinancialStatusID], [ReceiptDate]) VALUES ('SO9', '00', 3, 2, @StatusID, @FinStatusID, @ReceiptDate)", colOrder))
+            lOrderID = .Identity
+            colOrder("@OrderID") = lOrderID
+            For nLine As Integer = 1 To 2
+                Assert.True(.ExecSQL("INSERT INTO [StockOrderLine] ([StockOrderID], [ProductID], [ServiceID], [ServiceUOMID], [ServiceQuantity]) VALUES (@OrderID, @ProductID, 8, 9, 5)", colOrder))
+            Next
+        End With
+        Dim typCharge As New cls_WMS_ConsolCharge With {.PrincipalID = 3, .WarehouseID = 2, .FromDate = New Date(2024, 5, 1), .ToDate = New Date(2024, 5, 31)}
+
+        Assert.True(clsWMSConsolCharge.InsertWMS_ConsolCharge(typCharge, typConnection))
+
+        Dim rowSummary As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ChargeTypeID], [ChargeQuantity], [UOMID] FROM [WMS_ConsolChargeSummary] WHERE [ConsolChargeID] = " & typCharge.ID).Tables(0).Rows(0)
+        Assert.Equal(8L, CLng(rowSummary("ChargeTypeID")))
+        Assert.Equal(10D, CDec(rowSummary("ChargeQuantity")))
+        Assert.Equal(lOrderID, CLng(typConnection.dbcConnector.GetDataSet("SELECT [DocumentID] FROM [WMS_ConsolChargeDoc] WHERE [ConsolChargeID] = " & typCharge.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal(lFinStatus(3), CLng(typConnection.dbcConnector.GetDataSet("SELECT [FinancialStatusID] FROM [StockOrder] WHERE [ID] = " & lOrderID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
