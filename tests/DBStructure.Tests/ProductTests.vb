@@ -75,6 +75,7 @@ Public Class ProductTests
         Dim typComponent As cls_ProdKitProd = clsProdKitProd.GetProdKitProds(" WHERE [ProductID] = " & typKit.ID, typConnection).Single()
         Assert.Equal(typSpare.ID, typComponent.KitProductID)
         Assert.Equal(3.0, typComponent.KitQuantity)
+        Assert.Equal(6D, clsProdKitProd.GetProdKitProd_TotalComponentQty(typKit.ID, 2, typConnection))
         Assert.Equal(40D, clsProductBinClass.GetProductBinClass(" WHERE [ProductID] = " & typKit.ID, typConnection).Qty)
         Assert.Equal("Everything for one repair", clsProductDescription.GetProductDescription(typKit.ID, typConnection).FileContents)
         Assert.Equal("Blue", clsProductCustomField.GetProductCustomFields(" WHERE [ProductID] = " & typKit.ID, typConnection).CustomFieldValues(1).CustomField)

@@ -266,4 +266,39 @@ Public Class WarehouseTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductWarehouseIsSavedWithItsReplenishmentBinRange()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        Dim typProdWH As New cls_WMS_ProdWH With {.ProductID = lIDs(3), .WarehouseID = lIDs(0), .PrincipalID = 5, .BinLocationID = lIDs(1)}
+        typProdWH.BinRanges = {New cls_WMS_ProdWHBinRange With {.Ranking = 1, .BinLocationFromID = lIDs(1), .BinLocationToID = lIDs(2), .MinStockLevel = 5, .MaxStockLevel = 40}}
+
+        Assert.True(clsProductWarehouse.InsertWMS_ProdWH(typConnection, typProdWH))
+        Dim lProdWHID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWH] WHERE [PrincipalID] = 5").Tables(0).Rows(0)(0))
+        Dim typRange As cls_WMS_ProdWHBinRange = clsProductWarehouseBinRange.GetWMS_ProdWHBinRange(" WHERE [ProductWarehouseID] = " & lProdWHID, typConnection)
+
+        Assert.Equal(lIDs(2), typRange.BinLocationToID)
+        Assert.Equal(40D, typRange.MaxStockLevel)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABinsUsageIsTheVolumeWeightAndQuantityOfTheStockInIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        With typConnection.dbcConnector
+            Dim colProduct As New Hashtable From {{"@ProductID", lIDs(3)}, {"@RowID", lIDs(4)}}
+            Assert.True(.ExecSQL("UPDATE [Product] SET [SOH_UOMID] = (SELECT [UOMID] FROM [ProdAltUOM] WHERE [ID] = @RowID) WHERE [ID] = @ProductID", colProduct))
+            Assert.True(.ExecSQL("UPDATE [ProdAltUOM] SET [Volume] = 0.5, [Weight] = 2 WHERE [ID] = @RowID", colProduct))
+        End With
+
+        Assert.True(clsBinUsage.UpdateTotalUsedInBin(typConnection, lIDs(1), True))
+
+        Dim rowBin As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [VolumeUse], [WeightUse], [QuantityUse] FROM [WMS_BinLocation] WHERE [ID] = " & lIDs(1)).Tables(0).Rows(0)
+        Assert.Equal(5D, CDec(rowBin("VolumeUse")))
+        Assert.Equal(20D, CDec(rowBin("WeightUse")))
+        Assert.Equal(10D, CDec(rowBin("QuantityUse")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
