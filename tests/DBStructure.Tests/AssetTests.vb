@@ -29,4 +29,30 @@ Public Class AssetTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ASubAssetIsNumberedUnderItsParentAndGoesAndComesBackWithTheParentsDisposal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For nType As Integer = 1 To 6
+            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
+        Next
+        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
+        TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
+        Dim typParent As New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today, .PurchaseCost = 900}
+        Assert.True(clsAsset.InsertAMS_Asset(typParent, typConnection))
+        Dim typChild As New cls_AMS_Asset With {.ProductID = 2, .ParentID = typParent.ID, .PurchaseDate = Today, .PurchaseCost = 100}
+
+        Assert.True(clsAsset.InsertAMS_Asset(typChild, typConnection))
+        Assert.Equal({typChild.ID}, clsSubAsset.GetSubAssets(typParent.ID, typConnection).ToArray())
+        Assert.Equal("S0001", clsAsset.GetAMS_Asset(typChild.ID, typConnection)._SubAssetNo)
+        typParent.DisposalDate = Today
+        Assert.True(clsAsset.UpdateAMS_AssetDisposal(typParent, clsSubAsset.GetSubAssets(typParent.ID, typConnection), typConnection))
+        Assert.True(clsAsset.GetAMS_Asset(typChild.ID, typConnection)._Disposed)
+        Assert.True(clsAsset.UpdateAMS_AssetDisposalReversal(clsAsset.GetAMS_Asset(typParent.ID, typConnection), typConnection))
+
+        Assert.False(clsAsset.GetAMS_Asset(typParent.ID, typConnection)._Disposed)
+        Assert.False(clsAsset.GetAMS_Asset(typChild.ID, typConnection)._Disposed)
+        Assert.True(clsSubAsset.HasSubAssets(typParent.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
