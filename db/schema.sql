@@ -440,11 +440,11 @@ CREATE TABLE [PurchaseCredit] (
     [LastUpdatedByID] INT NOT NULL DEFAULT 0
 )
 GO
--- The parameters every job reads: the Yes/No list (NumField1 holds YesNoType), the client
+-- The parameters every job reads: the Yes/No list (NumField1 and Value hold YesNoType), the client
 -- preference groups and the preference fields that the jobs ask for.
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('YESNO', 'N', 'No', 0)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('YESNO', 'N', 'No', 0, '0')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('YESNO', 'Y', 'Yes', 1)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('YESNO', 'Y', 'Yes', 1, '1')
 GO
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'ADDRESS', 'Address')
 GO

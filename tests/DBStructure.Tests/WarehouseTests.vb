@@ -301,4 +301,29 @@ Public Class WarehouseTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ReceiptingAStockOrderPutsItsStockInTheReceiptBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
+        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Dim typReceipt As cls_StockOrder = clsStockOrder.GetStockOrder(typOrder.ID, typConnection)
+        typReceipt._IsReceipt = True
+        typReceipt.ReceiptDate = Today
+        typReceipt.StatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
+        With typReceipt.StockOrderLines(0)
+            .QtyReceived = 6
+            .BatchDetailLines.Add(New cls_StockOrderBatchDetail With {.QtyOrdered = 6, .QtyReceived = 6, .BinLocationID = lIDs(2)})
+        End With
+
+        Assert.True(clsStockOrder.UpdateStockOrder(typReceipt, False, typConnection))
+
+        Assert.Equal(6D, BinStock(typConnection, lIDs(2)))
+        Assert.Equal(16D, clsStockAdjustment.GetProductSOHQty(0, lIDs(3), lIDs(0), typConnection))
+        Assert.Equal(6.0, clsStockOrder.GetStockOrder(typOrder.ID, typConnection).StockOrderLines(0).SOHQtyReceived)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
