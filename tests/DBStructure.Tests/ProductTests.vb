@@ -33,11 +33,13 @@ Public Class ProductTests
         Assert.Equal("s3cret", sText)
     End Sub
 
-    ''' <summary>Adds a CLIENT_PREFERENCES_GROUPNAME row and a preference of that group with the given default.</summary>
+    ''' <summary>Adds a CLIENT_PREFERENCES_GROUPNAME row, the preference's CLIENT_PREFERENCES_FIELDS row and the preference of that group with the given default, and drops the cached groups.</summary>
     Friend Shared Sub AddPreference(typConnection As clsConnectionVars, sGroup As String, sFieldName As String, lDefaultID As Long)
         Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", sGroup, 0)
+        TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_FIELDS", sFieldName, 0)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, @FieldName, @DefaultID)",
                                                        New Hashtable From {{"@GroupID", lGroupID}, {"@FieldName", sFieldName}, {"@DefaultID", lDefaultID}}))
+        clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
     End Sub
 
     <Fact>

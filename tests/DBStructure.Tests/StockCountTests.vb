@@ -222,4 +222,23 @@ Public Class StockCountTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PackageNumbersAreHandedOutInOrderSkippingReservedOnes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lAvailableID As Long = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection))
+        Dim lstNumbers As New List(Of cls_WMS_PackageNumber)
+        For Each sNumber As String In {"PAL002", "PAL001", "PAL003"}
+            lstNumbers.Add(New cls_WMS_PackageNumber With {.PackageNumber = sNumber, .BarCode = "0009" & sNumber, .StatusID = lAvailableID, .PrefixID = 1})
+        Next
+
+        Assert.True(clsPackageNumber.InsertPackageNumbers(lstNumbers, typConnection))
+        Dim typFirst As cls_WMS_PackageNumber = clsPackageNumber.GetNextAvailablePackageNumber(1, typConnection)
+        Assert.True(clsPackageNumber.UpdatePackageNumberStatus(typFirst.ID, ePackageNumberStatus.Reserved, typConnection))
+
+        Assert.Equal("PAL001", typFirst.PackageNumber)
+        Assert.Equal("PAL002", clsPackageNumber.GetNextAvailablePackageNumber(1, typConnection).PackageNumber)
+        Assert.Equal(ePackageNumberStatus.Reserved, clsPackageNumberStatusVar.GetEnumValue(clsPackageNumber.GetWMS_PackageNumber(typFirst.ID, typConnection).StatusID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -243,19 +243,25 @@ Public Class WarehouseTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    <Fact>
-    Public Sub APackageSavedForAReceiptTakesItsNumberKeepsItsLineAndIsLinkedToTheReceipt()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+    ''' <summary>A package of the 10 in bin A with package number PAL0001, saved for receipt 12.</summary>
+    Private Shared Function SavePackageOfTheTenInBinA(typConnection As clsConnectionVars, lIDs() As Long) As cls_WMS_Package
         Dim typNumber As New cls_WMS_PackageNumber With {.PackageNumber = "PAL0001", .BarCode = "00093000000001", .StatusID = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection))}
         Assert.True(clsPackageNumber.InsertWMS_PackageNumber(typNumber, typConnection))
         Dim typPackage As New cls_WMS_Package With {.PalletNo = "PAL0001", .Barcode = "00093000000001", .PackageNumberID = typNumber.ID, .WarehouseID = lIDs(0),
             .BinLocationID = lIDs(1), .ProductID = lIDs(3), .DateEntered = Today}
         typPackage.PackageLines.Add(New cls_WMS_PackageLine With {.ProductID = lIDs(3), .Quantity = 10, ._BinLocationID = lIDs(1), ._OrigPalletLineQuantity = 10})
-
         Assert.True(clsPackage.SavePackages(New List(Of cls_WMS_Package) From {typPackage}, 12, ePackageDocType.StockReceipt, typConnection, Today))
+        Return typPackage
+    End Function
+
+    <Fact>
+    Public Sub APackageSavedForAReceiptTakesItsNumberKeepsItsLineAndIsLinkedToTheReceipt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+
+        Dim typPackage As cls_WMS_Package = SavePackageOfTheTenInBinA(typConnection, lIDs)
         Dim typRead As cls_WMS_Package = clsPackage.GetWMS_Package(typConnection, typPackage.ID, True, True)
-        Dim typReadNumber As cls_WMS_PackageNumber = clsPackageNumber.GetWMS_PackageNumber(typNumber.ID, typConnection)
+        Dim typReadNumber As cls_WMS_PackageNumber = clsPackageNumber.GetWMS_PackageNumber(typPackage.PackageNumberID, typConnection)
 
         Assert.Equal("00093000000001", typRead.Barcode)
         Assert.Equal(lIDs(1), typRead.BinLocationID)
@@ -323,6 +329,22 @@ Public Class WarehouseTests
         Assert.Equal(6D, BinStock(typConnection, lIDs(2)))
         Assert.Equal(16D, clsStockAdjustment.GetProductSOHQty(0, lIDs(3), lIDs(0), typConnection))
         Assert.Equal(6.0, clsStockOrder.GetStockOrder(typOrder.ID, typConnection).StockOrderLines(0).SOHQtyReceived)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ACancelledPackageTakesItsStockOutAndCancelsItsNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ProductTests.AddPreference(typConnection, "PACKAGE", "REASON_FOR_CANCEL_PACKAGE", TestDatabase.AddParam(typConnection, "STOCK_ADJUST_REASON", "DAMAGED", 0))
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ADJUSTMENT", "WMS_StockAdjustment", "AdjustmentNo", "SA")
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        Dim typPackage As cls_WMS_Package = SavePackageOfTheTenInBinA(typConnection, lIDs)
+
+        Assert.True(clsPackage.CancelPackage(typPackage.ID, typConnection))
+
+        Assert.Equal(0D, BinStock(typConnection, lIDs(1)))
+        Assert.Equal(DBConnector.YesNoType.Yes, clsPackage.GetWMS_Package(typConnection, typPackage.ID, False).IsDespatched)
+        Assert.Equal(ePackageNumberStatus.Cancelled, clsPackageNumberStatusVar.GetEnumValue(clsPackageNumber.GetWMS_PackageNumber(typPackage.PackageNumberID, typConnection).StatusID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
