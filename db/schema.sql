@@ -1658,7 +1658,9 @@ CREATE TABLE [FMS_JournalHeader] (
     [SalePurchaseFlag] INT NOT NULL DEFAULT 0,
     [TaxInclusiveFlag] INT NOT NULL DEFAULT 0,
     [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
-    [TaxOverrideFlag] INT NOT NULL DEFAULT 0
+    [TaxOverrideFlag] INT NOT NULL DEFAULT 0,
+    [DocumentPeriodID] INT NOT NULL DEFAULT 0,
+    [ForwardDatedDocsFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_JournalDetail] (
@@ -3312,7 +3314,8 @@ CREATE TABLE [FMS_InvoiceHeader] (
     [NumField10] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [FlagField1] INT NOT NULL DEFAULT 0,
     [FlagField2] INT NOT NULL DEFAULT 0,
-    [FlagField3] INT NOT NULL DEFAULT 0
+    [FlagField3] INT NOT NULL DEFAULT 0,
+    [WasExported] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_InvoiceLines] (
@@ -3939,7 +3942,22 @@ CREATE TABLE [FMS_BankReconciliation_Detail] (
 GO
 CREATE TABLE [FMS_ChequeRegister] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [PresentedDate] DATETIME NULL
+    [PresentedDate] DATETIME NULL,
+    [ChequeNo] NVARCHAR(50) NULL,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [ChequeDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [StatusChangedBy] INT NOT NULL DEFAULT 0,
+    [WrittenBy] INT NOT NULL DEFAULT 0,
+    [WrittenTxnDate] DATETIME NULL,
+    [CreatedDate] DATETIME NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [ChequeRunID] INT NOT NULL DEFAULT 0,
+    [ChequeTypeID] INT NOT NULL DEFAULT 0,
+    [PromptPaymentID] INT NOT NULL DEFAULT 0,
+    [RemittanceNotPrint] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_CreditorPaymentsHeader] (
@@ -4010,7 +4028,33 @@ GO
 CREATE TABLE [FMS_PromptPayment] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [ChequeID] INT NOT NULL DEFAULT 0,
-    [ReconciliatedFlag] INT NOT NULL DEFAULT 0
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0,
+    [PaymentNo] NVARCHAR(50) NULL,
+    [PayeeName] NVARCHAR(255) NULL,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PaymentMethodID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PaymentRef] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [DoNotApplyTax] INT NOT NULL DEFAULT 0,
+    [DDEFT_BankAccountName] NVARCHAR(255) NULL,
+    [DDEFTBSB] NVARCHAR(50) NULL,
+    [DDEFTAccountNo] NVARCHAR(50) NULL,
+    [ABA_FILE_CreatedFlag] INT NOT NULL DEFAULT 0,
+    [DDEFTLodgementReference] NVARCHAR(255) NULL,
+    [TaxID] NVARCHAR(50) NULL,
+    [CompBranch] NVARCHAR(50) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DepositID] INT NOT NULL DEFAULT 0,
+    [DistributedFlag] INT NOT NULL DEFAULT 0
 )
 GO
 -- The purchase order financial statuses (NumField1 holds ePurchaseOrderFinStatus).
@@ -4245,7 +4289,8 @@ CREATE TABLE [FMS_CreditorInvoice] (
     [IsNegativeGSTFree] INT NOT NULL DEFAULT 0,
     [PaymentHoldID] INT NOT NULL DEFAULT 0,
     [CurrencyID] INT NOT NULL DEFAULT 0,
-    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [WasExported] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_CreditorInvoiceDist] (
@@ -4521,32 +4566,53 @@ GO
 -- [FMS_GL_Location] the GL locations (names by language in [FMS_GL_Location_ML]).
 CREATE TABLE [FMS_GL_Location] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(255) NULL
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL,
+    [LocationGroupID] INT NOT NULL DEFAULT 0,
+    [IsChildLocation] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_GL_Location_ML] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [GL_LocationID] INT NOT NULL DEFAULT 0,
     [LanguageID] INT NOT NULL DEFAULT 0,
-    [Code] NVARCHAR(255) NULL
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [FMS_GL_Account] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [GL_AccountNo] NVARCHAR(255) NULL,
-    [AccountID] INT NOT NULL DEFAULT 0
+    [AccountID] INT NOT NULL DEFAULT 0,
+    [CostCentreID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
 )
 GO
 CREATE TABLE [FMS_Account] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [AccountName] NVARCHAR(255) NULL
+    [AccountName] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [ClassificationID] INT NOT NULL DEFAULT 0,
+    [AccountTypeID] INT NOT NULL DEFAULT 0,
+    [DebitCreditID] INT NOT NULL DEFAULT 0,
+    [IsDetailAccount] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [Position] INT NOT NULL DEFAULT 0,
+    [Level] INT NOT NULL DEFAULT 0,
+    [ParentCompanyID] INT NOT NULL DEFAULT 0,
+    [RequiresApproval] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL
 )
 GO
 CREATE TABLE [FMS_Account_ML] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [FMS_AccountID] INT NOT NULL DEFAULT 0,
     [LanguageID] INT NOT NULL DEFAULT 0,
-    [AccountName] NVARCHAR(255) NULL
+    [AccountName] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [RouteHeader] (
@@ -4895,6 +4961,871 @@ GO
 -- (issue 14 writes here)
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
+-- Bank accounts (clsBankAccount): each tied to a GL account and location, optionally a credit-card merchant
+-- (CreditorID); names by language in [FMS_BankAccount_ML].
+CREATE TABLE [FMS_BankAccount] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BankID] INT NOT NULL DEFAULT 0,
+    [BSBNo] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [ElecDepositNo] NVARCHAR(255) NULL,
+    [CardTypeID] INT NOT NULL DEFAULT 0,
+    [ExpDate] DATETIME NULL,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [ChequeNumber] INT NOT NULL DEFAULT 0,
+    [ChequeNoLength] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_BankAccount_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BSBNo] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LanguageID] INT NOT NULL DEFAULT 0
+)
+GO
+-- GL cost centres (names by language in [FMS_GL_CostCentre_ML]) and the maps of a child company's accounts
+-- and cost centres onto the parent's.
+CREATE TABLE [FMS_GL_CostCentre] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequiresApproval] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [ParentCompanyID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [CostCentreGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_GL_CostCentre_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GL_CostCentreID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [ChildAccountMapping] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChildAccountCode] NVARCHAR(255) NULL,
+    [ChildAccountDesc] NVARCHAR(255) NULL,
+    [CompanyChildID] INT NOT NULL DEFAULT 0,
+    [ChildAccountID] INT NOT NULL DEFAULT 0,
+    [AccountID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [ChildCostCentreMapping] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChildCostCentreCode] NVARCHAR(255) NULL,
+    [ChildCostCentreDesc] NVARCHAR(255) NULL,
+    [CompanyChildID] INT NOT NULL DEFAULT 0,
+    [ChildCostCentreID] INT NOT NULL DEFAULT 0,
+    [CostCentreID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- GL mappings to an outside ledger (clsGLMappingHeader, clsGLMappingDetail): a header and its lines, each
+-- line an outside account and location for one GL account and location.
+CREATE TABLE [FMS_GL_MappingHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLMappingTypeID] INT NOT NULL DEFAULT 0,
+    [TypeDescription] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_GL_MappingLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Extrend_GL_Acct] NVARCHAR(255) NULL,
+    [Extrend_GL_Loc] NVARCHAR(255) NULL,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_MappingHeaderID] INT NOT NULL DEFAULT 0,
+    [GLMappingLinesNotes] NVARCHAR(MAX) NULL
+)
+GO
+-- The GL matrix (clsGLMatrix): up to five table types and IDs pick the GL account, location and cost centre.
+CREATE TABLE [GLMatrixHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLMatrixCodeID] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_1] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_1] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_2] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_2] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_3] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_3] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_4] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_4] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_5] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_5] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [GLMatrixDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLMatrixHeaderID] INT NOT NULL DEFAULT 0,
+    [AccountID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CostCentreID] INT NOT NULL DEFAULT 0
+)
+GO
+-- GL budgets and movements: the budget per year, account and location; the movement and budget per period
+-- ([FMS_GL_MonthlyMovement]) and per year with its opening balance ([FMS_GL_YearlyMovement]).
+CREATE TABLE [FMS_GL_Budget] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLYearID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_GL_MonthlyMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [MTDMovementAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EOYMovementAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BudgetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Revised] INT NOT NULL DEFAULT 0,
+    [RevisedAmount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_GL_YearlyMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OpeningBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [YTDMovementAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EOYMovementAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLYearID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Exchange rates per currency from an effective date, actual and forecast.
+CREATE TABLE [FMS_ExchangeRate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EffectiveDateTime] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_ForecastExchangeRate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EffectiveDateTime] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Standing journals: a template journal and its lines, copied into a new journal when used.
+CREATE TABLE [FMS_StandingJNLHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StandingJNLCode] NVARCHAR(255) NULL,
+    [JournalTypeID] INT NOT NULL DEFAULT 0,
+    [JournalDescription] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUsedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_StandingJNLDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JournalHeaderID] INT NOT NULL DEFAULT 0,
+    [JournalLineNo] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- The document lines that make up one GL distribution row.
+CREATE TABLE [FMS_DistributionDetailLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DistributionDetailID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocumentDetailID] INT NOT NULL DEFAULT 0
+)
+GO
+-- How a creditor or debtor is sent its documents: mailing type, delivery method, email and file format.
+CREATE TABLE [CreditorCommsDetails] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [ExportMailingTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryMethodID] INT NOT NULL DEFAULT 0,
+    [EmailTypeID] INT NOT NULL DEFAULT 0,
+    [AttachFileFormatTypeID] INT NOT NULL DEFAULT 0,
+    [TelephoneTypeID] INT NOT NULL DEFAULT 0,
+    [FaxTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DebtorCommsDetails] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [ExportMailingTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryMethodID] INT NOT NULL DEFAULT 0,
+    [EmailTypeID] INT NOT NULL DEFAULT 0,
+    [AttachFileFormatTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Opening balances loaded for debtors and creditors, one row a document, flagged once posted to the ledger.
+CREATE TABLE [FMS_DebtorInitialLoad] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TranDate] DATETIME NULL,
+    [DueDate] DATETIME NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsUpdated] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorInitialLoad] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TranDate] DATETIME NULL,
+    [DueDate] DATETIME NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsUpdated] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Debtor and creditor journals with their GL distribution lines.
+CREATE TABLE [FMS_DebtorJournalDist] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorJournalID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ForeignAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorJournal] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JournalNo] NVARCHAR(255) NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [JournalUpdated] INT NOT NULL DEFAULT 0,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [JournalDate] DATETIME NULL,
+    [DueDate] DATETIME NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorJournalDist] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorJournalID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ForeignAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Notes kept against a debtor document about its payment.
+CREATE TABLE [FMS_DebtorPaymentNote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PaidFlag] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [DocumentRefID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Debtor invoice sublines (under [FMS_InvoiceLines]), invoice runs, and the pre-invoices a run builds
+-- (header, lines, sublines) before they become invoices.
+CREATE TABLE [FMS_InvoiceSublines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocumentLineID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_InvoiceRun] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RunNo] NVARCHAR(255) NULL,
+    [RunTypeID] INT NOT NULL DEFAULT 0,
+    [RunDate] DATETIME NULL,
+    [FromDate] DATETIME NULL,
+    [UpToDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Invoiced] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_PreInvoiceHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DateField2] DATETIME NULL,
+    [InvoiceRunID] INT NOT NULL DEFAULT 0,
+    [InvoiceNo] NVARCHAR(255) NULL,
+    [Type_InvCred] INT NOT NULL DEFAULT 0,
+    [CreditNotesInvoiceID] INT NOT NULL DEFAULT 0,
+    [CustID] INT NOT NULL DEFAULT 0,
+    [CustCode] NVARCHAR(255) NULL,
+    [CustName] NVARCHAR(255) NULL,
+    [CustContact] NVARCHAR(255) NULL,
+    [CustAddrID] INT NOT NULL DEFAULT 0,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [SenderAddrID] INT NOT NULL DEFAULT 0,
+    [SenderCode] NVARCHAR(255) NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddrID] INT NOT NULL DEFAULT 0,
+    [ReceiverCode] NVARCHAR(255) NULL,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtras] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ConsolidateInv] INT NOT NULL DEFAULT 0,
+    [PrintingLayoutID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [TextField6] NVARCHAR(255) NULL,
+    [TextField7] NVARCHAR(255) NULL,
+    [TextField8] NVARCHAR(255) NULL,
+    [TextField9] NVARCHAR(255) NULL,
+    [TextField10] NVARCHAR(255) NULL,
+    [TextField11] NVARCHAR(255) NULL,
+    [TextField12] NVARCHAR(255) NULL,
+    [TextField13] NVARCHAR(255) NULL,
+    [TextField14] NVARCHAR(255) NULL,
+    [TextField15] NVARCHAR(255) NULL,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField8] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField9] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField10] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [FlagField3] INT NOT NULL DEFAULT 0,
+    [DateField1] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_PreInvoiceLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PreInvoiceHeaderID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [TextField6] NVARCHAR(255) NULL,
+    [TextField7] NVARCHAR(255) NULL,
+    [TextField8] NVARCHAR(255) NULL,
+    [TextField9] NVARCHAR(255) NULL,
+    [TextField10] NVARCHAR(255) NULL,
+    [TextField11] NVARCHAR(255) NULL,
+    [TextField12] NVARCHAR(255) NULL,
+    [TextField13] NVARCHAR(255) NULL,
+    [TextField14] NVARCHAR(255) NULL,
+    [TextField15] NVARCHAR(255) NULL,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField8] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField9] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField10] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [FlagField3] INT NOT NULL DEFAULT 0,
+    [DateField1] DATETIME NULL,
+    [DateField2] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_PreInvoiceSubLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PreInvoiceLineID] INT NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocumentLineID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Replacement invoices: the invoice an invoice replaces, and why.
+CREATE TABLE [FMS_ReplacementDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [OrigInvoiceID] INT NOT NULL DEFAULT 0,
+    [OrigUpdated] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReplacementDate] DATETIME NULL
+)
+GO
+-- Invoice finance (floor plan) batches and their invoices.
+CREATE TABLE [FMS_InvoiceFinance] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [FolioNo] NVARCHAR(255) NULL,
+    [Number] NVARCHAR(255) NULL,
+    [SentBy] INT NOT NULL DEFAULT 0,
+    [SentDate] DATETIME NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_InvoiceFinanceLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [HeaderID] INT NOT NULL DEFAULT 0,
+    [InvoiceHeaderID] INT NOT NULL DEFAULT 0,
+    [ReleaseNo] NVARCHAR(255) NULL,
+    [FloorPlanID] INT NOT NULL DEFAULT 0,
+    [PaymentDate] DATETIME NULL
+)
+GO
+-- The purchase orders a creditor invoice pays, and exports of creditor invoices to an outside ledger.
+CREATE TABLE [FMS_CreditorInvoicePurchaseOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorInvoiceID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorInvoiceExportHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Export_TypeID] INT NOT NULL DEFAULT 0,
+    [Invoice_Type] INT NOT NULL DEFAULT 0,
+    [Export_Number] NVARCHAR(255) NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_CreditorInvoiceExportLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [HeaderID] INT NOT NULL DEFAULT 0,
+    [CreditorInvID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Bulk creditor payments, and direct debit (EFT) registers with the creditor payments they hold.
+CREATE TABLE [FMS_CreditorPayment_Bulk] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FolioNo] NVARCHAR(255) NULL,
+    [PaymentNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [PaymentsDueUptoDate] DATETIME NULL,
+    [CreditorGroupID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [PaymentReference] NVARCHAR(255) NULL,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DirectDebit_EFT_AccountID] INT NOT NULL DEFAULT 0,
+    [DirectDebit_Manual_AccountID] INT NOT NULL DEFAULT 0,
+    [Cheque_Auto_AccountID] INT NOT NULL DEFAULT 0,
+    [Cheque_Manual_AccountID] INT NOT NULL DEFAULT 0,
+    [CreditCard_AccountID] INT NOT NULL DEFAULT 0,
+    [Cash_AccountID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [ApprovedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [ApprovedDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_DirectDebitHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RegisterNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [ABA_File] NVARCHAR(255) NULL,
+    [ABA_Filename] NVARCHAR(255) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_DirectDebitDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DirectDebitHeaderID] INT NOT NULL DEFAULT 0,
+    [CreditorPaymentID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Prompt payment lines (the documents paid) and their GL distribution.
+CREATE TABLE [FMS_PromptPaymentLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Reference] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PromptPaymentID] INT NOT NULL DEFAULT 0,
+    [InvoiceDate] DATETIME NULL,
+    [GSTAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BASCategoryID] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_PromptPaymentDist] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PromptPaymentID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- Bank reconciliation extras (fees, interest, ...) and the templates they are made from.
+CREATE TABLE [FMS_ReconciliationExtra] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Description] NVARCHAR(255) NULL,
+    [TranDate] DATETIME NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [DocNumber] NVARCHAR(255) NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(255) NULL,
+    [CompBranch] NVARCHAR(255) NULL,
+    [BAS_CategoryID] INT NOT NULL DEFAULT 0,
+    [BasGSTFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BankReconciliationID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_ReconciliationExtraTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [DocNumber] NVARCHAR(255) NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(255) NULL,
+    [BAS_CategoryID] INT NOT NULL DEFAULT 0,
+    [BasGSTFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [TemplateCode] NVARCHAR(255) NULL,
+    [TemplateDescription] NVARCHAR(255) NULL,
+    [TemplateNotes] NVARCHAR(MAX) NULL
+)
+GO
+-- BAS (tax) years and periods, with their names by language; the BAS detail each document writes, and
+-- manual BAS entries.
+CREATE TABLE [FMS_BAS_Year] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL,
+    [NoOfPeriods] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdateUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_BAS_Year_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FMS_BAS_YearID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [FMS_BAS_Calendar] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [YearID] INT NOT NULL DEFAULT 0,
+    [BASPeriod] NVARCHAR(255) NULL,
+    [PeriodStartDate] DATETIME NULL,
+    [PeriodEndDate] DATETIME NULL,
+    [PeriodName] NVARCHAR(255) NULL,
+    [PeriodShortName] NVARCHAR(255) NULL,
+    [PeriodStatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdateUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_BAS_Calendar_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FMS_BAS_CalendarID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [PeriodName] NVARCHAR(255) NULL,
+    [PeriodShortName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [FMS_BAS_Detail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BASPeriodID] INT NOT NULL DEFAULT 0,
+    [BASCategoryID] INT NOT NULL DEFAULT 0,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GSTAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocTypeID] INT NOT NULL DEFAULT 0,
+    [DocID] INT NOT NULL DEFAULT 0,
+    [DocDate] DATETIME NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(255) NULL,
+    [TxnDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_BAS_ManualEntry] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BASPeriodID] INT NOT NULL DEFAULT 0,
+    [BASCategoryID] INT NOT NULL DEFAULT 0,
+    [BASNo] NVARCHAR(255) NULL,
+    [DocTypeID] INT NOT NULL DEFAULT 0,
+    [DocNo] NVARCHAR(255) NULL,
+    [DocDate] DATETIME NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [ABNNo] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GSTAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GSTFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedByUserID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- Withholding tax forms, one per document that withheld tax.
+CREATE TABLE [FMS_WithholdingTaxForm] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WTFormNumber] NVARCHAR(255) NULL,
+    [RefType] INT NOT NULL DEFAULT 0,
+    [RefID] INT NOT NULL DEFAULT 0,
+    [PayerTypeID] INT NOT NULL DEFAULT 0,
+    [PNDTypeID] INT NOT NULL DEFAULT 0,
+    [TaxID] NVARCHAR(255) NULL,
+    [CompBranch] NVARCHAR(255) NULL,
+    [Cancelled] INT NOT NULL DEFAULT 0,
+    [Reversal] INT NOT NULL DEFAULT 0,
+    [Deleted] INT NOT NULL DEFAULT 0
+)
+GO
+-- Thai tax records per document, and manual tax entries.
+CREATE TABLE [ThaiTax_Detail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [TaxCategory] INT NOT NULL DEFAULT 0,
+    [TaxCodeID] INT NOT NULL DEFAULT 0,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Percentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocTypeID] INT NOT NULL DEFAULT 0,
+    [DocID] INT NOT NULL DEFAULT 0,
+    [DocDate] DATETIME NULL,
+    [RefID] INT NOT NULL DEFAULT 0,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [TaxIDCode] NVARCHAR(255) NULL,
+    [CompBranch] NVARCHAR(255) NULL,
+    [TxnDate] DATETIME NULL,
+    [Claimable] INT NOT NULL DEFAULT 0,
+    [Individual] INT NOT NULL DEFAULT 0,
+    [Overseas] INT NOT NULL DEFAULT 0,
+    [PNDType] INT NOT NULL DEFAULT 0,
+    [Status] INT NOT NULL DEFAULT 0,
+    [ReplDetailID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [ThaiTax_ManualEntry] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManualTaxNo] NVARCHAR(255) NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [TaxCategory] INT NOT NULL DEFAULT 0,
+    [TaxCodeID] INT NOT NULL DEFAULT 0,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Percentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxFreeCodeID] INT NOT NULL DEFAULT 0,
+    [DocTypeID] INT NOT NULL DEFAULT 0,
+    [DocNo] NVARCHAR(255) NULL,
+    [DocDate] DATETIME NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [TaxIDCode] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- Asset depreciation per asset and GL period (shared with warehouse).
+CREATE TABLE [AMS_Depreciation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AssetID] INT NOT NULL DEFAULT 0,
+    [TranDate] DATETIME NULL,
+    [DeprDate] DATETIME NULL,
+    [GLYearID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [BookDepr] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BookOverride] INT NOT NULL DEFAULT 0,
+    [TaxDepr] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxOverride] INT NOT NULL DEFAULT 0,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Interface tables for an outside warehouse system: purchase orders, stock transaction advices and requests.
+CREATE TABLE [GM_PurchaseOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderNo] NVARCHAR(255) NULL,
+    [SupplierCode] NVARCHAR(255) NULL,
+    [SupplierName] NVARCHAR(255) NULL,
+    [ProductCode] NVARCHAR(255) NULL,
+    [ProductDescription] NVARCHAR(255) NULL,
+    [QtyOrdered] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [ProcessedDate] DATETIME NULL,
+    [DownloadedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [GM_StockTransactionAdvice] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DownloadFlag] INT NOT NULL DEFAULT 0,
+    [DownloadDate] DATETIME NULL,
+    [BatchNo] NVARCHAR(255) NULL,
+    [LineNumber] INT NOT NULL DEFAULT 0,
+    [MessageType] NVARCHAR(255) NULL,
+    [CustOrderNo] NVARCHAR(255) NULL,
+    [CustOrderType] NVARCHAR(255) NULL,
+    [ProductCode] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [TransactionQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [POrderNumber] NVARCHAR(255) NULL,
+    [DeliveryDocketNo] NVARCHAR(255) NULL,
+    [InvoiceNumber] NVARCHAR(255) NULL,
+    [Comments] NVARCHAR(MAX) NULL,
+    [CancelType] INT NOT NULL DEFAULT 0,
+    [CancelSuccessFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [GM_StockTransactionRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchNo] NVARCHAR(255) NULL,
+    [LineNumber] INT NOT NULL DEFAULT 0,
+    [MessageType] NVARCHAR(255) NULL,
+    [CustomerOrderNo] NVARCHAR(255) NULL,
+    [CustomerOrderType] NVARCHAR(255) NULL,
+    [ProductCode] NVARCHAR(255) NULL,
+    [DocumentDate] DATETIME NULL,
+    [TransactionQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ShipName_Instructions1] NVARCHAR(255) NULL,
+    [ShipAdd1_Instructions2] NVARCHAR(255) NULL,
+    [ShipAdd2_Instructions3] NVARCHAR(255) NULL,
+    [ShipAdd3_Instructions4] NVARCHAR(255) NULL,
+    [Comment] NVARCHAR(MAX) NULL,
+    [CancelType] INT NOT NULL DEFAULT 0,
+    [COD_AmountToCollect] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NameOfPersonPaying] NVARCHAR(255) NULL,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [DownloadDate] DATETIME NULL,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [ProcessedDate] DATETIME NULL,
+    [OrderID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0
+)
+GO
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
