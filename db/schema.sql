@@ -4961,6 +4961,56 @@ GO
 -- (issue 14 writes here)
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
+-- Company information, parent and child companies (shared with services): the operating currency, GST type
+-- and bank account the postings and printouts read; the child companies whose periods must close first.
+CREATE TABLE [CompanyInfo] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [TradingName] NVARCHAR(255) NULL,
+    [PostalAddressID] INT NOT NULL DEFAULT 0,
+    [PostalContact] NVARCHAR(255) NULL,
+    [OperationAddressID] INT NOT NULL DEFAULT 0,
+    [OperationContact] NVARCHAR(255) NULL,
+    [TelephoneNo] NVARCHAR(50) NULL,
+    [FaxNo] NVARCHAR(50) NULL,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(50) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [GSTTypeID] INT NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [WebAddress] NVARCHAR(255) NULL,
+    [OperCurrencyID] INT NOT NULL DEFAULT 0,
+    [CompBranch] NVARCHAR(50) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [CompanyParent] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CompanyCode] NVARCHAR(50) NULL,
+    [IPAddress] NVARCHAR(255) NULL,
+    [PortNumber] INT NOT NULL DEFAULT 0,
+    [DatabaseName] NVARCHAR(255) NULL,
+    [UserName] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [CompanyChild] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CompanyCode] NVARCHAR(50) NULL,
+    [IPAddress] NVARCHAR(255) NULL,
+    [PortNumber] INT NOT NULL DEFAULT 0,
+    [DatabaseName] NVARCHAR(255) NULL,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Username] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL
+)
+GO
 -- Bank accounts (clsBankAccount): each tied to a GL account and location, optionally a credit-card merchant
 -- (CreditorID); names by language in [FMS_BankAccount_ML].
 CREATE TABLE [FMS_BankAccount] (
@@ -4982,7 +5032,8 @@ CREATE TABLE [FMS_BankAccount] (
     [Active] INT NOT NULL DEFAULT 0,
     [ChequeNumber] INT NOT NULL DEFAULT 0,
     [ChequeNoLength] INT NOT NULL DEFAULT 0,
-    [CurrencyID] INT NOT NULL DEFAULT 0
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
 CREATE TABLE [FMS_BankAccount_ML] (
@@ -5756,9 +5807,9 @@ CREATE TABLE [AMS_Depreciation] (
     [DeprDate] DATETIME NULL,
     [GLYearID] INT NOT NULL DEFAULT 0,
     [GLPeriodID] INT NOT NULL DEFAULT 0,
-    [BookDepr] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BookDepr] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [BookOverride] INT NOT NULL DEFAULT 0,
-    [TaxDepr] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxDepr] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [TaxOverride] INT NOT NULL DEFAULT 0,
     [IsDistributed] INT NOT NULL DEFAULT 0,
     [UserID] INT NOT NULL DEFAULT 0

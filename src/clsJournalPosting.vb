@@ -773,17 +773,17 @@ Public Class clsJournalPosting
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
                                                              SearchParam_Types.NumField1, _
                                                              eJournalReviewProcessStatus.Posted, _
-                                                             SearchParam_SortByTypes.Description)
+                                                             SearchParam_SortByTypes.ID)
             _lStatusID_Correcting = _
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
                                                              SearchParam_Types.NumField1, _
                                                              eJournalReviewProcessStatus.Correcting, _
-                                                             SearchParam_SortByTypes.Description)
+                                                             SearchParam_SortByTypes.ID)
             _lStatusID_CorrectingPosted = _
                         typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS", _
                                                              SearchParam_Types.NumField1, _
                                                              eJournalReviewProcessStatus.Correcting_Posted, _
-                                                             SearchParam_SortByTypes.Description)
+                                                             SearchParam_SortByTypes.ID)
 
 
             ' All three statuses must resolve to a positive ID for the call to return True.

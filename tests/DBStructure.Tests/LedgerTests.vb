@@ -1,0 +1,70 @@
+''' <summary>Finance, the general ledger: posting journals into the GL movements, budgets, GL master data; on the stand-in database.</summary>
+Public Class LedgerTests
+
+    ''' <summary>Adds a GL location and returns its ID.</summary>
+    Friend Shared Function AddLocation(ByVal typConnection As clsConnectionVars, ByVal sCode As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Location] ([Code], [Description], [Active]) VALUES (@Code, @Code, 1)", New Hashtable From {{"@Code", sCode}}))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>Adds an account and its GL account; returns the GL account's ID.</summary>
+    Friend Shared Function AddGLAccount(ByVal typConnection As clsConnectionVars, ByVal sAccountNo As String, Optional ByVal lAccountTypeID As Long = 0) As Long
+        Dim colParameters As New Hashtable From {{"@No", sAccountNo}, {"@TypeID", lAccountTypeID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_Account] ([AccountNo], [AccountName], [AccountTypeID], [IsDetailAccount], [Active]) VALUES (@No, @No, @TypeID, 1, 1)", colParameters))
+        colParameters.Add("@AccountID", typConnection.dbcConnector.Identity())
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Account] ([GL_AccountNo], [AccountID], [Active]) VALUES (@No, @AccountID, 1)", colParameters))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>A GL year 2026 with one open period, March; returns the period's ID.</summary>
+    Friend Shared Function AddOpenMarch(ByVal typConnection As clsConnectionVars) As Long
+        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Year] ([Name], [StartDate], [EndDate], [NoOfPeriods]) VALUES ('2026', '2026-01-01', '2026-12-31', 12)"))
+        Dim lYearID As Long = typConnection.dbcConnector.Identity()
+        Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = lYearID, .GLPeriod = "202603", .PeriodStartDate = #3/1/2026#, .PeriodEndDate = #3/31/2026#,
+            .PeriodName = "March", .PeriodShortName = "Mar", .PeriodStatusID = lOpenID, .DebtorsReceiptsStatusID = lOpenID, .DebtorsInvoicingStatusID = lOpenID,
+            .CreditorsInvoicesStatusID = lOpenID, .CreditorsPaymentsStatusID = lOpenID, .CreditorStatusID = lOpenID, .DebtorStatusID = lOpenID}
+        Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(typPeriod, typConnection))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    <Fact>
+    Public Sub PostedJournalIsStampedWithABatchAndMovesTheGL()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddOpenMarch(typConnection)
+        Dim lLocationID As Long = AddLocation(typConnection, "HO")
+        Dim lExpenseID As Long = AddGLAccount(typConnection, "6100")
+        Dim lAccruedID As Long = AddGLAccount(typConnection, "2200")
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "JNL", eDocumentReferenceType.Journal)
+        AddParam(typConnection, "JOURNAL_TYPE", "TAX", eJournalType.TaxJournal)
+        Dim lGeneralID As Long = AddParam(typConnection, "JOURNAL_TYPE", "GEN", eJournalType.GeneralJournal)
+        AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
+        Dim lPostedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
+        AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "CORRECTING", eJournalReviewProcessStatus.Correcting)
+        AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "CORRECTING_POSTED", eJournalReviewProcessStatus.Correcting_Posted)
+        AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
+        AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
+        AddAutoNumber(typConnection, "JOURNAL_POSTING_BATCHNO", "FMS_JournalHeader", "BatchNo", "B")
+        Dim typJournal As New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .JournalTypeID = lGeneralID, .Amount = 250, .GL_PeriodID = lPeriodID, .JournalDate = #3/15/2026#, .Active = DBConnector.YesNoType.Yes}
+        typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.JournalLineNo = 1, .GL_AccountID = lExpenseID, .GL_LocationID = lLocationID, .Amount = 250, .Description = "Expense"},
+                                    New cls_FMS_JournalDetail With {.JournalLineNo = 2, .GL_AccountID = lAccruedID, .GL_LocationID = lLocationID, .Amount = -250, .Description = "Accrued"}}
+        Assert.True(clsJournalFunction.SaveJournal(typJournal, Nothing, False, ICS_Enums.enumFormOpeningMode.New_Mode, #3/15/2026#, 0, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dtlJournals As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID], [JournalNo] FROM [FMS_JournalHeader]")
+        Assert.True(clsJournalPosting.PostJournal(dtlJournals, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(typJournal.ID, typConnection)
+        Assert.Equal(lPostedID, typRead.ReviewProcessStatusID)
+        Assert.Equal("B0001", typRead.BatchNo)
+        Dim dtaMonthly As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GLAccountID], [GLLocationID], [MTDMovementAmount] FROM [FMS_GL_MonthlyMovement] WHERE [GLPeriodID] = " & lPeriodID & " ORDER BY [MTDMovementAmount]")
+        Assert.Equal(2, dtaMonthly.Rows.Count)
+        Assert.Equal(lAccruedID, CLng(dtaMonthly.Rows(0)("GLAccountID")))
+        Assert.Equal(-250D, CDec(dtaMonthly.Rows(0)("MTDMovementAmount")))
+        Assert.Equal(250D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [YTDMovementAmount] FROM [FMS_GL_YearlyMovement] WHERE [GLAccountID] = " & lExpenseID).Rows(0)(0)))
+        ' A posted journal is not posted again: the movements stay as they are.
+        Assert.True(clsJournalPosting.PostJournal(dtlJournals, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(250D, CDec(typConnection.dbcConnector.GetDataTable("SELECT SUM([MTDMovementAmount]) FROM [FMS_GL_MonthlyMovement] WHERE [GLAccountID] = " & lExpenseID).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
