@@ -26,7 +26,7 @@ Public Class clsPromptPaymentStatusVar
 
 	Public Shared Function GetValue(ByVal eStatus As ePromptPaymentStatus, _
 									 ByVal typConnection As clsConnectionVars, _
-									 Optional ByVal eField As ReturnTypes = ReturnTypes.FlagField1) As String
+									 Optional ByVal eField As ReturnTypes = ReturnTypes.ID) As String
 
 		GetValue = ""
 

@@ -1,0 +1,61 @@
+''' <summary>Finance, banking: bank accounts, the cheque register, bank statements; on the stand-in database.</summary>
+Public Class BankingTests
+
+    ''' <summary>Saves a bank account on GL account 1000 at the given location and returns it.</summary>
+    Friend Shared Function AddBankAccount(ByVal typConnection As clsConnectionVars, ByVal sCode As String, Optional ByVal lGLLocationID As Long = 0) As cls_FMS_BankAccount
+        Dim lGLAccountID As Long = LedgerTests.AddGLAccount(typConnection, "1000-" & sCode)
+        Dim typAccount As New cls_FMS_BankAccount With {.Code = sCode, .Description = "Operating account", .BSBNo = "062-000", .AccountNo = "10001000",
+            .AccountName = "Acme Trading", .GL_AccountID = lGLAccountID, .GL_LocationID = lGLLocationID, .ChequeNumber = 100, .ChequeNoLength = 6}
+        Assert.True(clsBankAccount.InsertFMS_BankAccount(typAccount, typConnection), typConnection.chlHandler.GetMessageHistory())
+        typAccount.ID = typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_BankAccount]").Rows(0)(0)
+        Return typAccount
+    End Function
+
+    <Fact>
+    Public Sub SavedBankAccountIsFoundByIDAndItsCodeIsTaken()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
+
+        Dim typRead As cls_FMS_BankAccount = clsBankAccount.GetFMS_BankAccount(typAccount.ID, typConnection)
+        Assert.Equal("Operating account", typRead.Description)
+        Assert.Equal("10001000", typRead.AccountNo)
+        Assert.Equal(typAccount.GL_AccountID, typRead.GL_AccountID)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.Active)
+        typRead.Description = "Operating account (main)"
+        Assert.True(clsBankAccount.UpdateFMS_BankAccount(typRead, typConnection))
+        Assert.Equal("Operating account (main)", clsBankAccount.GetFMS_BankAccount(typAccount.ID, typConnection).Description)
+        ' The code is taken by another account, but not by the account itself.
+        Assert.True(clsBankAccount.IsExist_FMS_BankAccount("OPS", 0, typConnection))
+        Assert.False(clsBankAccount.IsExist_FMS_BankAccount("OPS", typAccount.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ChequesOfARunAreRegisteredAndAReservedOneReportsItsStatus()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lAvailableID As Long = AddParam(typConnection, "CHEQUE_STATUS", "AVAILABLE", 1)
+        Dim lReservedID As Long = AddParam(typConnection, "CHEQUE_STATUS", "RESERVED", 2)
+        AddParam(typConnection, "CHEQUE_STATUS", "USED", 3)
+        AddParam(typConnection, "CHEQUE_STATUS", "VOID", 4)
+        Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "CHQ")
+        Dim typCheques(2) As cls_ChequeRegister
+        For iCtr As Integer = 0 To 2
+            typCheques(iCtr) = New cls_ChequeRegister With {.ChequeNo = "00010" & iCtr, .BankAccountID = typAccount.ID, .StatusID = lAvailableID, .ChequeRunID = 7}
+        Next
+
+        Assert.True(clsCheque.InsertCheques(typCheques, typConnection))
+        Dim typCheque As cls_ChequeRegister = clsCheque.GetCheque(" WHERE [ChequeNo] = '000101'", typConnection)
+        Assert.Equal(typAccount.ID, typCheque.BankAccountID)
+        Assert.Equal(lAvailableID, typCheque.StatusID)
+        Assert.Equal("AVAILABLE", clsChequeStatus.GetChequeStatus("000101", typAccount.ID, typConnection).Description)
+        ' Reserving it for a creditor's payment of 75.50.
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsCheque.GetSQL_ReserveCheque(typCheque.ID, lReservedID, 5, #3/20/2026#, 75.5D, typConnection)))
+        Dim typReserved As cls_ChequeRegister = clsCheque.GetCheque(typCheque.ID, typConnection)
+        Assert.Equal(75.5, typReserved.Amount)
+        Assert.Equal(5L, typReserved.CreditorID)
+        Assert.Equal(#3/20/2026#, typReserved.ChequeDate)
+        Assert.Equal(lReservedID, clsChequeStatus.GetChequeStatus("000101", typAccount.ID, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class

@@ -1,0 +1,57 @@
+''' <summary>Finance, prompt payments: payments made without a supplier invoice, with their lines, GL distribution and cheque; on the stand-in database.</summary>
+Public Class PromptPaymentTests
+
+    ''' <summary>A payment of 110.00 (10.00 of it tax) to a plumber, by cheque 000100 of a new bank account.</summary>
+    Private Shared Function NewPayment(ByVal typConnection As clsConnectionVars, ByRef lChequeID As Long) As cls_FMS_PromptPayment
+        Dim lAvailableID As Long = AddParam(typConnection, "CHEQUE_STATUS", "AVAILABLE", 1)
+        AddParam(typConnection, "CHEQUE_STATUS", "RESERVED", 2)
+        AddParam(typConnection, "CHEQUE_STATUS", "USED", 3)
+        AddParam(typConnection, "CHEQUE_STATUS", "VOID", 4)
+        Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
+        Dim typCheque As New cls_ChequeRegister With {.ChequeNo = "000100", .BankAccountID = typAccount.ID, .StatusID = lAvailableID}
+        Assert.True(clsCheque.InsertCheque(typCheque, typConnection))
+        lChequeID = typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_ChequeRegister]").Rows(0)(0)
+        Dim typPayment As New cls_FMS_PromptPayment With {.PayeeName = "Quick Plumbing", .BankAccountID = typAccount.ID, .Amount = 110, .PaymentRef = "000100",
+            .PaymentDate = #3/12/2026#, .ChequeID = lChequeID, .DateEntered = #3/12/2026#}
+        typPayment.Address = New cls_Address With {.Address = "3 Pipe Lane", .Suburb = "Riverton", .Postcode = "3000"}
+        typPayment.Lines = {New cls_FMS_PromptPaymentLine With {.Reference = "INV 55", .Description = "Leak repair", .Amount = 110, .GSTAmount = 10, .InvoiceDate = #3/10/2026#}}
+        typPayment.DistLines = {New cls_FMS_PromptPaymentDist With {.GL_AccountID = 61, .Description = "Repairs", .Amount = 100},
+                                New cls_FMS_PromptPaymentDist With {.GL_AccountID = 22, .Description = "GST", .Amount = 10}}
+        Return typPayment
+    End Function
+
+    <Fact>
+    Public Sub PromptPaymentIsNumberedSavedWithItsLinesAndUsesItsCheque()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
+        AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
+        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
+        Dim lCancelledID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lChequeID As Long
+        Dim typPayment As cls_FMS_PromptPayment = NewPayment(typConnection, lChequeID)
+        typPayment.StatusID = lEnteredID
+
+        Assert.True(clsPromptPayment.InsertFMS_PromptPayment(typPayment, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim typRead As cls_FMS_PromptPayment = clsPromptPayment.GetFMS_PromptPayment(typPayment.ID, typConnection, True)
+
+        Assert.Equal("PP0001", typRead.PaymentNo)
+        Assert.Equal("Quick Plumbing", typRead.PayeeName)
+        Assert.Equal("3 Pipe Lane", typRead.Address.Address)
+        Assert.Equal(10D, Assert.Single(typRead.Lines).GSTAmount)
+        Assert.Equal(2, typRead.DistLines.Length)
+        ' The cheque is used by the payment, for its amount.
+        Dim typCheque As cls_ChequeRegister = clsCheque.GetCheque(lChequeID, typConnection)
+        Assert.Equal(typPayment.ID, typCheque.PromptPaymentID)
+        Assert.Equal(110.0, typCheque.Amount)
+        Assert.Equal(CLng(clsChequeStatusVar.GetValue(eChequeStatus.Used, typConnection)), typCheque.StatusID)
+        ' A payment never distributed is cancelled outright, and cannot be cancelled twice.
+        Assert.True(clsPromptPayment.CancelPayment(typPayment.ID, Nothing, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(lCancelledID, clsPromptPayment.GetFMS_PromptPayment(typPayment.ID, typConnection).StatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.False(clsPromptPayment.CancelPayment(typPayment.ID, Nothing, typConnection))
+        Assert.Contains("clsPromptPayment_1", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
