@@ -5100,7 +5100,7 @@ CREATE TABLE [FMS_GL_MappingHeader] (
     [Notes] NVARCHAR(MAX) NULL,
     [LastUpdated] DATETIME NULL,
     [LastUpdatedByID] INT NOT NULL DEFAULT 0,
-    [CreatedDate] DATETIME NULL,
+    [CreatedDate] DATETIME NULL DEFAULT (GETDATE()),
     [CreatedByID] INT NOT NULL DEFAULT 0
 )
 GO

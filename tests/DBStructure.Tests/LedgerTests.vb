@@ -67,4 +67,74 @@ Public Class LedgerTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub GLLocationsAndCostCentresAreSavedFoundAndTheirCodesTaken()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLocation As New cls_FMS_GL_Location With {.Code = "SYD", .Description = "Sydney"}
+        Assert.True(clsGL_Location.InsertFMS_GL_Location(typLocation, typConnection))
+        Dim lLocationID As Long = typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_GL_Location]").Rows(0)(0)
+        Dim typRead As cls_FMS_GL_Location = clsGL_Location.GetFMS_GL_Location(lLocationID, typConnection)
+        Assert.Equal("Sydney", typRead.Description)
+        typRead.Description = "Sydney Office"
+        Assert.True(clsGL_Location.UpdateFMS_GL_Location(typRead, typConnection))
+        Assert.Equal("Sydney Office", clsGL_Location.GetFMS_GL_Location(" WHERE [Code] = 'SYD'", typConnection).Description)
+        Assert.True(clsGL_Location.IsExistGL_Location("SYD", 0, typConnection))
+        Assert.False(clsGL_Location.IsExistGL_Location("SYD", lLocationID, typConnection))
+
+        ' A company with no parent saves its cost centre locally only.
+        Dim typCostCentre As New cls_FMS_GL_CostCentre With {.Code = "ADM", .Description = "Administration"}
+        Assert.True(clsGLCostCentre.InsertFMS_GL_CostCentre(typCostCentre, New cls_CompanyParent, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal("Administration", clsGLCostCentre.GetFMS_GL_CostCentre(typCostCentre.ID, typConnection).Description)
+        Assert.True(clsGLCostCentre.IsExistGL_CostCentre("ADM", 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ChartOfAccountsIsSavedWithChildrenUnderTheirNewParent()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstAccounts As New SortedList
+        ' In-memory IDs: the child names its parent by the parent's in-memory ID, 1.
+        lstAccounts.Add(1, New cls_FMS_Account With {.ID = 1, .AccountNo = "6000", .AccountName = "Expenses", .Position = 1, .Level = 0, ._IsNew = True})
+        lstAccounts.Add(2, New cls_FMS_Account With {.ID = 2, .AccountNo = "6100", .AccountName = "Repairs", .Position = 2, .Level = 1, .ParentID = 1, .IsDetailAccount = DBConnector.YesNoType.Yes, ._IsNew = True})
+
+        Assert.True(clsAccount.SaveAccounts(lstAccounts, New cls_CompanyParent, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typParent As cls_FMS_Account = clsAccount.GetFMS_Account(" WHERE [AccountNo] = '6000'", typConnection)
+        Dim typChild As cls_FMS_Account = clsAccount.GetFMS_Account(" WHERE [AccountNo] = '6100'", typConnection)
+        Assert.Equal("Repairs", typChild.AccountName)
+        Assert.Equal(typParent.ID, typChild.ParentID)
+        Assert.Equal(DBConnector.YesNoType.Yes, typChild.IsDetailAccount)
+        ' Deleting the parent deactivates it.
+        typParent._IsDeleted = True
+        Assert.True(clsAccount.SaveAccounts(New SortedList From {{1, typParent}}, New cls_CompanyParent, typConnection))
+        Assert.Equal(DBConnector.YesNoType.No, clsAccount.GetFMS_Account(" WHERE [AccountNo] = '6000'", typConnection).Active)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub GLMappingIsSavedWithItsLinesAndASecondSaveReplacesThem()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLocationID As Long = AddLocation(typConnection, "HO")
+        Dim lSalesID As Long = AddGLAccount(typConnection, "4000")
+        Dim lBankID As Long = AddGLAccount(typConnection, "1000")
+        Dim typMapping As New cls_FMS_GLMappingHeader With {.TypeDescription = "Outside ledger", .Notes = "Monthly export"}
+        typMapping.GLMappingDetail.Add("4000", New cls_FMS_GLMappingDetail With {.GL_AccountID = lSalesID, .GL_LocationID = lLocationID, .Extrend_GL_Acct = "SALES-01", .Extrend_GL_Loc = "L1"})
+        typMapping.GLMappingDetail.Add("1000", New cls_FMS_GLMappingDetail With {.GL_AccountID = lBankID, .GL_LocationID = lLocationID, .Extrend_GL_Acct = "BANK-01", .Extrend_GL_Loc = "L1"})
+        Dim lMappingID As Long
+
+        Assert.True(clsGLMappingHeader.SaveGLMapping(typMapping, lMappingID, ICS_Enums.enumFormOpeningMode.New_Mode, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal("Outside ledger", clsGLMappingHeader.GetFMS_GL_MappingHeader(lMappingID, typConnection).TypeDescription)
+        Dim dvwLines As DataView = clsGLMappingDetail.GetGLMappingDetail_Dataview(lMappingID, typConnection)
+        Assert.Equal(2, dvwLines.Count)
+        Assert.Equal("BANK-01", dvwLines(0)("Export_GL_AcctNo"))
+        Assert.Equal("1000", dvwLines(0)("GL_AcctNo"))
+        ' Saving it again with one line leaves that line alone.
+        typMapping.ID = lMappingID
+        typMapping.GLMappingDetail.Remove("1000")
+        Assert.True(clsGLMappingHeader.SaveGLMapping(typMapping, lMappingID, ICS_Enums.enumFormOpeningMode.MODE_EDIT, typConnection))
+        Assert.Equal("SALES-01", Assert.Single(clsGLMappingDetail.GetGLMappingDetail_Dataview(lMappingID, typConnection).Cast(Of DataRowView)())("Export_GL_AcctNo"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

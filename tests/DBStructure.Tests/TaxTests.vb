@@ -1,0 +1,64 @@
+''' <summary>Finance, tax: the BAS calendar, manual BAS entries and the BAS detail of documents, withholding tax forms; on the stand-in database.</summary>
+Public Class TaxTests
+
+    ''' <summary>
+    ''' Saves BAS year 2026 with three open monthly periods, January to March, through clsBAS_Calendar.InsertCalendar;
+    ''' the BAS_PERIOD_STATUS parameters (open, closed) come first. Returns the year.
+    ''' </summary>
+    Friend Shared Function AddBASQuarter(ByVal typConnection As clsConnectionVars) As cls_FMS_BAS_Year
+        Dim lOpenID As Long = AddParam(typConnection, "BAS_PERIOD_STATUS", "OPEN", 1)
+        AddParam(typConnection, "BAS_PERIOD_STATUS", "CLOSED", 2)
+        Dim typYear As New cls_FMS_BAS_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #3/31/2026#, .NoOfPeriods = 3, .Active = 1}
+        typYear.BAS_Calendar = {New cls_FMS_BAS_Calendar With {.BASPeriod = "202601", .PeriodName = "January", .PeriodShortName = "Jan", .PeriodStartDate = #1/1/2026#, .PeriodEndDate = #1/31/2026#, .PeriodStatusID = lOpenID},
+                                New cls_FMS_BAS_Calendar With {.BASPeriod = "202602", .PeriodName = "February", .PeriodShortName = "Feb", .PeriodStartDate = #2/1/2026#, .PeriodEndDate = #2/28/2026#, .PeriodStatusID = lOpenID},
+                                New cls_FMS_BAS_Calendar With {.BASPeriod = "202603", .PeriodName = "March", .PeriodShortName = "Mar", .PeriodStartDate = #3/1/2026#, .PeriodEndDate = #3/31/2026#, .PeriodStatusID = lOpenID}}
+        Assert.True(clsBAS_Calendar.InsertCalendar(typYear, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Return typYear
+    End Function
+
+    <Fact>
+    Public Sub BASCalendarIsSavedAndADateFindsItsOpenPeriod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typYear As cls_FMS_BAS_Year = AddBASQuarter(typConnection)
+
+        Dim typPeriods() As cls_FMS_BAS_Calendar = clsBAS_Calendar.GetFMS_BAS_CalendarByYearID(typYear.ID, typConnection)
+        Assert.Equal(3, typPeriods.Length)
+        Assert.Equal("2026", clsBAS_Calendar.GetFinancialYear(typYear.ID, typConnection).Name)
+        Dim typPeriod As cls_FMS_BAS_Calendar = Nothing
+        Assert.True(clsBAS_Calendar.GetBASPeriod(#2/14/2026 3:00:00 PM#, typPeriod, True, typConnection))
+        Assert.Equal("202602", typPeriod.BASPeriod)
+        ' A closed February gives the next open period, March.
+        Dim lClosedID As Long = clsParamVar.GetClass(typConnection, "BAS_PERIOD_STATUS", ManageParameters.ReturnTypes.Code, "CLOSED").ID
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsBAS_Calendar.GetSQL_UpdateStatus(typPeriod.ID, lClosedID, typConnection)))
+        Assert.True(clsBAS_Calendar.GetBASPeriod(#2/14/2026#, typPeriod, True, typConnection))
+        Assert.Equal("202603", typPeriod.BASPeriod)
+        Assert.False(clsBAS_Calendar.GetBASPeriod(#4/1/2026#, typPeriod, True, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManualBASEntryIsNumberedAndWritesItsBASDetail()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typYear As cls_FMS_BAS_Year = AddBASQuarter(typConnection)
+        AddAutoNumber(typConnection, "MANUAL_BAS", "FMS_BAS_ManualEntry", "BASNo", "MB")
+        Dim lG11ID As Long = AddParam(typConnection, "BAS_CATEGORY", "G11", 1)
+        Dim lManualDocID As Long = AddParam(typConnection, "BAS_DOCUMENT_TYPE", "MANUAL", 0)
+        Dim typEntry As New cls_FMS_BAS_ManualEntry With {.BASPeriodID = typYear.BAS_Calendar(2).ID, .BASCategoryID = lG11ID, .DocTypeID = lManualDocID,
+            .DocNo = "R-77", .DocDate = #3/9/2026#, .RefCode = "OFF", .RefName = "Office Supplies", .Description = "Stationery",
+            .GrossAmount = 110, .NetAmount = 100, .GSTAmount = 10}
+
+        Assert.True(clsManualBAS.SaveManualBAS(typEntry, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim lEntryID As Long = typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_BAS_ManualEntry]").Rows(0)(0)
+        Dim typRead As cls_FMS_BAS_ManualEntry = clsManualBAS.GetFMS_BAS_ManualEntry(lEntryID, typConnection)
+        Assert.Equal("MB0001", typRead.BASNo)
+        Assert.Equal("Office Supplies", typRead.RefName)
+        Assert.Equal(110.0, typRead.GrossAmount)
+        Dim typDetail As cls_FMS_BAS_Detail = clsBASDetail.GetFMS_BAS_Detail(lManualDocID, lEntryID, typConnection)
+        Assert.Equal(lG11ID, typDetail.BASCategoryID)
+        Assert.Equal(typYear.BAS_Calendar(2).ID, typDetail.BASPeriodID)
+        Assert.Equal(10.0, typDetail.GSTAmount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
