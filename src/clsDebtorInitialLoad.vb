@@ -334,10 +334,10 @@ Public Class clsDebtorInitialLoad
             ' Only _lTxnTypeID is tested, but all four IDs are loaded together. They are Shared,
             ' so they are fetched once per process and reused by every later run.
             If _lTxnTypeID = 0 Then
-                _lTxnTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(7), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
-                _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(13), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
-                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(71), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
-                _lOpenStatusID = typConnection.prmParameters.GetParamID("GL_PERIOD_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.DESCRIPTION)
+                _lTxnTypeID = typConnection.prmParameters.GetParamID("DEBTOR_TXN_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(7), ManageParameters.SearchParam_SortByTypes.ID)
+                _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(13), ManageParameters.SearchParam_SortByTypes.ID)
+                _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1, CStr(71), ManageParameters.SearchParam_SortByTypes.ID)
+                _lOpenStatusID = typConnection.prmParameters.GetParamID("GL_PERIOD_STATUS", ManageParameters.SearchParam_Types.NumField1, CStr(1), ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             'get period id's

@@ -186,4 +186,31 @@ Public Class FinanceTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DebtorAndCreditorKeepTheirGLAccountsAndHowTheyAreSentDocuments()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim lSalesID As Long = LedgerTests.AddGLAccount(typConnection, "4000")
+        Dim lExpenseID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
+        Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
+        Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}
+        typDebtor.DebtorGLAccounts = {New cls_DebtorGLAccount With {.GLAccountID = lSalesID, .GLLocationID = lLocationID}}
+        typDebtor.DebtorCommsDetails = {New cls_DebtorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID}}
+        Dim typCreditor As New cls_Creditor With {.Code = "C010", .Name = "Fresh Produce"}
+        typCreditor.CreditorGLAccounts = {New cls_CreditorGLAccount With {.GLAccountID = lExpenseID, .GLLocationID = lLocationID}}
+        typCreditor.CreditorCommsDetails = {New cls_CreditorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID}}
+
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsCreditor.InsertCreditor(typCreditor, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typDebtorGL As cls_DebtorGLAccount = Assert.Single(clsDebtorGLAccount.GetDebtorGLAccounts(typDebtor.ID, typConnection))
+        Assert.Equal(lSalesID, typDebtorGL.GLAccountID)
+        Assert.Equal("4000", typDebtorGL._GLAccount)
+        Assert.Equal(lEmailID, clsDebtorCommsDetails.GetDebtorCommsDetails(" WHERE [DebtorID] = " & typDebtor.ID, typConnection).DeliveryMethodID)
+        Assert.Equal(lExpenseID, Assert.Single(clsCreditorGLAccount.GetCreditorGLAccounts(typCreditor.ID, typConnection)).GLAccountID)
+        Assert.Equal(lInvoicesID, clsCreditorCommsDetails.GetCreditorCommsDetails(" WHERE [CreditorID] = " & typCreditor.ID, typConnection).ExportMailingTypeID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

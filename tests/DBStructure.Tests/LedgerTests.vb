@@ -19,7 +19,7 @@ Public Class LedgerTests
     ''' <summary>A GL year 2026 with one open period, March; returns the period's ID.</summary>
     Friend Shared Function AddOpenMarch(ByVal typConnection As clsConnectionVars) As Long
         Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Year] ([Name], [StartDate], [EndDate], [NoOfPeriods]) VALUES ('2026', '2026-01-01', '2026-12-31', 12)"))
+        Assert.True(clsGL_Year.InsertFMS_GL_Year(New cls_FMS_GL_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #12/31/2026#, .NoOfPeriods = 12, .StatusID = lOpenID}, typConnection))
         Dim lYearID As Long = typConnection.dbcConnector.Identity()
         Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = lYearID, .GLPeriod = "202603", .PeriodStartDate = #3/1/2026#, .PeriodEndDate = #3/31/2026#,
             .PeriodName = "March", .PeriodShortName = "Mar", .PeriodStatusID = lOpenID, .DebtorsReceiptsStatusID = lOpenID, .DebtorsInvoicingStatusID = lOpenID,

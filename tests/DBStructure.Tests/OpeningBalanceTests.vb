@@ -1,0 +1,58 @@
+''' <summary>Finance, opening balances: a debtor's or creditor's documents loaded at go-live and posted into their ledger; on the stand-in database.</summary>
+Public Class OpeningBalanceTests
+
+    <Fact>
+    Public Sub CreditorsOpeningDocumentsArePostedToItsLedgerOnce()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim lTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "LOAD", eCreditorTransactionRecordType.InitialLoading)
+        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CLOAD", eDocumentReferenceType.Creditor_InitialLoading)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
+        Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
+        Dim typLoads() As cls_FMS_CreditorInitialLoad = {
+            New cls_FMS_CreditorInitialLoad With {.CreditorID = lCreditorID, .Reference = "INV-1", .Description = "Old invoice", .TranDate = #3/2/2026#, .DueDate = #4/1/2026#, .Amount = 300},
+            New cls_FMS_CreditorInitialLoad With {.CreditorID = lCreditorID, .Reference = "INV-2", .Description = "Old invoice", .TranDate = #3/3/2026#, .DueDate = #4/2/2026#, .Amount = 200}}
+
+        Assert.True(clsCreditorInitialLoad.SaveCreditorInitialLoad(lCreditorID, typLoads, typConnection))
+        Dim dtlLoads As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorInitialLoad] ORDER BY [ID]")
+        Assert.Equal(2, dtlLoads.Rows.Count)
+        Dim dtvPeriods As DataView = Nothing
+        Assert.True(clsCreditorInitialLoad.UpdateLoading(dtlLoads, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, dtvPeriods, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [TransactionTypeID], [DocumentTypeID], [TransactionAmount], [GLPeriodID] FROM [FMS_CreditorTransaction] ORDER BY [ID]")
+        Assert.Equal(2, dtaLedger.Rows.Count)
+        Assert.Equal(lTxnTypeID, CLng(dtaLedger.Rows(0)("TransactionTypeID")))
+        Assert.Equal(lDocTypeID, CLng(dtaLedger.Rows(0)("DocumentTypeID")))
+        Assert.Equal(300D, CDec(dtaLedger.Rows(0)("TransactionAmount")))
+        Assert.Equal(lPeriodID, CLng(dtaLedger.Rows(1)("GLPeriodID")))
+        Assert.Equal(500.0, clsCreditor.GetCreditor(lCreditorID, typConnection, False).CurrentBalance)
+        Assert.Equal(DBConnector.YesNoType.Yes, CType(clsCreditorInitialLoad.GetFMS_CreditorInitialLoad(CLng(dtlLoads.Rows(0)("ID")), typConnection).IsUpdated, DBConnector.YesNoType))
+        ' Posted documents are not posted again.
+        Assert.True(clsCreditorInitialLoad.UpdateLoading(dtlLoads, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, dtvPeriods, typConnection))
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorTransaction]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorsOpeningDocumentsArePostedToItsLedger()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "LOAD", eDebtorTransactionRecordType.InitialLoading)
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "DLOAD", eDocumentReferenceType.Debtor_InitialLoading)
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores"}
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
+        Dim typLoads() As cls_FMS_DebtorInitialLoad = {New cls_FMS_DebtorInitialLoad With {.DebtorID = typDebtor.ID, .Reference = "S-900", .Description = "Old invoice", .TranDate = #3/4/2026#, .DueDate = #4/3/2026#, .Amount = 440}}
+
+        Assert.True(clsDebtorInitialLoad.SaveDebtorInitialLoad(typDebtor.ID, typLoads, typConnection))
+        Dim dtlLoads As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorInitialLoad]")
+        Dim dtvPeriods As DataView = Nothing
+        Assert.True(clsDebtorInitialLoad.UpdateLoading(dtlLoads, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, dtvPeriods, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [TransactionAmount], [GLPeriodID], [ClosingBalanceAmount] FROM [FMS_DebtorTransaction]")
+        Assert.Equal(440D, CDec(Assert.Single(dtaLedger.Rows)("TransactionAmount")))
+        Assert.Equal(lPeriodID, CLng(dtaLedger.Rows(0)("GLPeriodID")))
+        Assert.Equal(440.0, clsDebtor.GetDebtor(typDebtor.ID, typConnection, True).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
