@@ -137,4 +137,52 @@ Public Class LedgerTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BudgetOfAnAccountIsSavedWithItsMonthsBesideThePostedMovements()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddOpenMarch(typConnection)
+        Dim lYearID As Long = clsGL_Calendar.GetGLYearID(lPeriodID, typConnection)
+        Dim lLocationID As Long = AddLocation(typConnection, "HO")
+        Dim lAccountID As Long = AddGLAccount(typConnection, "6100")
+        ' March already holds 250 posted to the account.
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsGLMonthlyMovement.GetSQL_Save_MonthlyMovement(New cls_FMS_GL_MonthlyMovement With {.GLLocationID = lLocationID, .GLAccountID = lAccountID, .GLPeriodID = lPeriodID, .MTDMovementAmount = 250}, typConnection)))
+
+        Dim typBudget As cls_FMS_GL_Budget = clsGLBudget.GetFMS_GL_Budget(lLocationID, lAccountID, lYearID, typConnection)
+        Assert.Equal(0L, typBudget.ID)
+        Assert.Equal(250.0, typBudget._GLMovements(0).MTDMovementAmount)
+        typBudget._GLMovements = {typBudget._GLMovements(0)}
+        typBudget._GLMovements(0).BudgetAmount = 1000
+        Assert.True(clsGLBudget.SaveFMS_GL_Budget(typBudget, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_FMS_GL_Budget = clsGLBudget.GetFMS_GL_Budget(lLocationID, lAccountID, lYearID, typConnection)
+        Assert.True(typRead.ID > 0)
+        Assert.Equal(1000.0, typRead._GLMovements(0).BudgetAmount)
+        Assert.Equal(250.0, typRead._GLMovements(0).MTDMovementAmount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PeriodIsReadyToCloseOnlyWhenItsLedgersAreDistributedAndItsJournalsPostedOrReviewed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddOpenMarch(typConnection)
+        Dim lEnteredID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
+        Dim lApprovedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "APPROVED", eJournalReviewProcessStatus.Approved)
+        Dim typPeriod As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(" WHERE [ID] = " & lPeriodID, typConnection)
+        Assert.True(clsGL_CalendarFunction.IsOKToCloseGLPeriod(typPeriod, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' A journal entered but neither posted nor reviewed holds the period open.
+        Dim colParameters As New Hashtable From {{"@PeriodID", lPeriodID}, {"@StatusID", lEnteredID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_JournalHeader] ([JournalNo], [FolioNo], [GL_PeriodID], [ReviewProcessStatusID], [Active]) VALUES ('J0001', '', @PeriodID, @StatusID, 1)", colParameters))
+        Dim lJournalID As Long = typConnection.dbcConnector.Identity()
+        Assert.False(clsGL_CalendarFunction.IsOKToCloseGLPeriod(typPeriod, typConnection))
+        Assert.Contains("frmGLPeriodClose_18", typConnection.chlHandler.GetMessageHistory())
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_JournalHeader] SET [ReviewProcessStatusID] = @StatusID WHERE [ID] = @ID", New Hashtable From {{"@StatusID", lApprovedID}, {"@ID", lJournalID}}))
+        Assert.True(clsGL_CalendarFunction.IsOKToCloseGLPeriod(typPeriod, typConnection))
+        ' A creditor journal updated into the ledger but not yet distributed to the GL holds it open too.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorJournal] ([JournalNo], [GLPeriodID], [JournalUpdated], [IsDistributed]) VALUES ('CJ0001', @PeriodID, 1, 0)", colParameters))
+        Assert.False(clsGL_CalendarFunction.IsOKToCloseGLPeriod(typPeriod, typConnection))
+        Assert.Contains("frmGLPeriodClose_13", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
