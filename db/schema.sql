@@ -4961,6 +4961,17 @@ GO
 -- (issue 14 writes here)
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
+-- The supplier invoice types (NumField1 holds e_Creditor_Invoice_Type).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'MAN', 'Manual invoice', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'LSC', 'Local subcontractor invoice', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'LHS', 'Linehaul subcontractor invoice', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'CC', 'Credit card invoice', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'SRV', 'Service invoice', 5)
+GO
 -- Company information, parent and child companies (shared with services): the operating currency, GST type
 -- and bank account the postings and printouts read; the child companies whose periods must close first.
 CREATE TABLE [CompanyInfo] (
@@ -5797,6 +5808,18 @@ CREATE TABLE [ThaiTax_ManualEntry] (
     [Description] NVARCHAR(255) NULL,
     [UserID] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL
+)
+GO
+-- Stock cost distributions per document (shared with warehouse): cancelling a supplier invoice flags its
+-- purchase orders' distributions for redistribution.
+CREATE TABLE [WMS_StockDistribution] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentDate] DATETIME NULL,
+    [DistributedAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [NeedsRedistributionFlag] INT NOT NULL DEFAULT 0
 )
 GO
 -- Asset depreciation per asset and GL period (shared with warehouse).

@@ -58,4 +58,31 @@ Public Class BankingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CancelledStatementReleasesTheDepositsAndReceiptsItReconciled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
+        Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
+        Dim lCancelledID As Long = AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "CANCELLED", eBankReconciliationStatus.Cancelled)
+        Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
+        Dim colParameters As New Hashtable From {{"@AccountID", typAccount.ID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankDeposit] ([DepositNo], [BankAccountID]) VALUES ('DEP0001', @AccountID)", colParameters))
+        Dim lDepositID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [BankAccountID], [TotalAmount]) VALUES ('R0009', @AccountID, 75)", colParameters))
+        Dim lReceiptID As Long = typConnection.dbcConnector.Identity()
+        clsBankRecVariables.Initialise(typConnection)
+        Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-4", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1075, .BankAccountID = typAccount.ID}
+        typStatement.Details = {New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.BankDeposit), .ReferenceID = lDepositID, .StatementDate = #3/22/2026#},
+                                New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.Debtor_Receipt), .ReferenceID = lReceiptID, .StatementDate = #3/23/2026#}}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsBankReconciliation.GetSQL_InsertBankReconciliation(typStatement, typConnection)))
+        typStatement.ID = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BankReconciliation]").Rows(0)("ID"))
+
+        Assert.True(clsBankReconciliation.CancelBankReconciliation(typStatement, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(lCancelledID, clsBankReconciliation.GetBankReconciliation(typStatement.ID, False, typConnection).StatusID)
+        Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsReconciled] FROM [FMS_BankDeposit] WHERE [ID] = " & lDepositID).Rows(0)(0)))
+        Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [ReconciliatedFlag] FROM [FMS_CashReceiptsHeader] WHERE [ID] = " & lReceiptID).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -314,4 +314,29 @@ Public Class PayablesTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CancelledInvoiceFreesItsPurchaseOrderAndFlagsItsStockCostsForRedistribution()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+        Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(AddCreditor(typConnection))
+        Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+        Dim colParameters As New Hashtable From {{"@InvoiceID", typInvoice.ID}, {"@StatusID", clsPurchaseOrderFinStatusVar.GetValue(ePurchaseOrderFinStatus.Invoiced, typConnection)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo], [InvoiceID], [FinancialStatusID]) VALUES ('PO-7', @InvoiceID, @StatusID)", colParameters))
+        colParameters.Add("@OrderID", typConnection.dbcConnector.Identity())
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_StockDistribution] ([ProductID], [DocumentType], [DocumentID], [DistributedAmount]) VALUES (3, 10, @OrderID, 100)", colParameters))
+        Dim lEnteredID As Long = clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Entered, typConnection)
+
+        Assert.True(clsCreditorInvoice.CancelInvoice(typInvoice.ID, lEnteredID, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Cancelled, typConnection), clsCreditorInvoice.GetFMS_CreditorInvoice(typInvoice.ID, typConnection).StatusID)
+        Dim rowOrder As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [InvoiceID], [FinancialStatusID] FROM [PurchaseOrder]").Rows(0)
+        Assert.Equal(0L, CLng(rowOrder("InvoiceID")))
+        Assert.Equal(CLng(clsPurchaseOrderFinStatusVar.GetValue(ePurchaseOrderFinStatus.Priced, typConnection)), CLng(rowOrder("FinancialStatusID")))
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [NeedsRedistributionFlag] FROM [WMS_StockDistribution]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' An invoice no longer in the expected status is left alone.
+        Assert.False(clsCreditorInvoice.CancelInvoice(typInvoice.ID, lEnteredID, typConnection))
+        Assert.Contains("clsCreditorInvoice_1", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

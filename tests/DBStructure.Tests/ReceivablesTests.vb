@@ -139,7 +139,7 @@ Public Class ReceivablesTests
     End Sub
 
     ''' <summary>The parameters clsBankRecVariables loads: every reference type a reconciliation line may name, and the statuses.</summary>
-    Private Shared Function AddBankRecParams(ByVal typConnection As clsConnectionVars) As Dictionary(Of eDocumentReferenceType, Long)
+    Friend Shared Function AddBankRecParams(ByVal typConnection As clsConnectionVars) As Dictionary(Of eDocumentReferenceType, Long)
         Dim dicTypes As New Dictionary(Of eDocumentReferenceType, Long)
         For Each eType As eDocumentReferenceType In {eDocumentReferenceType.Debtor_Receipt, eDocumentReferenceType.Creditor_Payment, eDocumentReferenceType.Creditor_Payment_AutoEFT,
                                                      eDocumentReferenceType.Journal, eDocumentReferenceType.ReconciliationExtra, eDocumentReferenceType.Creditor_Invoice,

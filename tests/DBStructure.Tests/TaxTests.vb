@@ -61,4 +61,25 @@ Public Class TaxTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub WithholdingTaxFormIsNumberedFoundByItsPaymentAndDeletedWithIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "WITHHOLDINGTAXFORM", "FMS_WithholdingTaxForm", "WTFormNumber", "WT")
+        Dim typForm As New cls_FMS_WithholdingTaxForm With {.RefType = eWTReferenceType.Creditor_Payment, .RefID = 41, .TaxID = "0105551234567", .CompBranch = "00000", ._AutoWTFormNumber = DBConnector.YesNoType.Yes}
+
+        Assert.True(clsWithholdingTaxForm.InsertFMS_WithholdingTaxForm(typForm, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_FMS_WithholdingTaxForm = clsWithholdingTaxForm.GetFMS_WithholdingTaxForm(eWTReferenceType.Creditor_Payment, 41, typConnection)
+        Assert.Equal("WT0001", typRead.WTFormNumber)
+        Assert.Equal("0105551234567", typRead.TaxID)
+        Assert.True(clsWithholdingTaxForm.CancelWithholdingTaxForm(41, eWTReferenceType.Creditor_Payment, typConnection))
+        Assert.Equal(DBConnector.YesNoType.Yes, clsWithholdingTaxForm.GetFMS_WithholdingTaxForm(typRead.ID, typConnection).Cancelled)
+        ' A deleted form is no longer the payment's form, and its number is free again.
+        Assert.True(clsWithholdingTaxForm.DeleteWithholdingTaxForm(41, eWTReferenceType.Creditor_Payment, typConnection))
+        Assert.Equal(0L, clsWithholdingTaxForm.GetFMS_WithholdingTaxForm(eWTReferenceType.Creditor_Payment, 41, typConnection).ID)
+        Assert.True(clsWithholdingTaxForm.InsertFMS_WithholdingTaxForm(New cls_FMS_WithholdingTaxForm With {.RefType = eWTReferenceType.Prompt_Payment, .RefID = 42, ._AutoWTFormNumber = DBConnector.YesNoType.Yes}, typConnection))
+        Assert.Equal("WT0001", clsWithholdingTaxForm.GetFMS_WithholdingTaxForm(eWTReferenceType.Prompt_Payment, 42, typConnection).WTFormNumber)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
