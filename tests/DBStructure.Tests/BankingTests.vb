@@ -63,7 +63,6 @@ Public Class BankingTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
-        Dim lCancelledID As Long = AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "CANCELLED", eBankReconciliationStatus.Cancelled)
         Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
         Dim colParameters As New Hashtable From {{"@AccountID", typAccount.ID}}
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankDeposit] ([DepositNo], [BankAccountID]) VALUES ('DEP0001', @AccountID)", colParameters))
@@ -79,6 +78,7 @@ Public Class BankingTests
 
         Assert.True(clsBankReconciliation.CancelBankReconciliation(typStatement, typConnection), typConnection.chlHandler.GetMessageHistory())
 
+        Dim lCancelledID As Long = clsParamVar.GetClass(typConnection, "BANK_RECONCILIATION_STATUS", ManageParameters.ReturnTypes.Code, "CANCELLED").ID
         Assert.Equal(lCancelledID, clsBankReconciliation.GetBankReconciliation(typStatement.ID, False, typConnection).StatusID)
         Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsReconciled] FROM [FMS_BankDeposit] WHERE [ID] = " & lDepositID).Rows(0)(0)))
         Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [ReconciliatedFlag] FROM [FMS_CashReceiptsHeader] WHERE [ID] = " & lReceiptID).Rows(0)(0)))

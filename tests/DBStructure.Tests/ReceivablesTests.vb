@@ -147,6 +147,7 @@ Public Class ReceivablesTests
             dicTypes(eType) = AddParam(typConnection, "DOCUMENT_REF_TYPE", eType.ToString(), eType)
         Next
         AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "ENTERED", eBankReconciliationStatus.Entered)
+        AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "CANCELLED", eBankReconciliationStatus.Cancelled)
         AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "ENTERED", eReconciliationExtraStatus.Entered)
         AddParam(typConnection, "RECONCILIATION_EXTRA_TYPE", "INCOME", eReconciliationExtraType.Income)
         Return dicTypes
