@@ -5199,7 +5199,7 @@ GO
 CREATE TABLE [FMS_ExchangeRate] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [CurrencyID] INT NOT NULL DEFAULT 0,
-    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [EffectiveDateTime] DATETIME NULL,
     [EnteredByID] INT NOT NULL DEFAULT 0,
     [DateEntered] DATETIME NULL,
@@ -5211,7 +5211,7 @@ GO
 CREATE TABLE [FMS_ForecastExchangeRate] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [CurrencyID] INT NOT NULL DEFAULT 0,
-    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [EffectiveDateTime] DATETIME NULL,
     [EnteredByID] INT NOT NULL DEFAULT 0,
     [DateEntered] DATETIME NULL,

@@ -1,0 +1,73 @@
+''' <summary>Finance set-up data: exchange rates, invoice runs, standing journals, bank reconciliation templates; on the stand-in database.</summary>
+Public Class FinanceSetupTests
+
+    <Fact>
+    Public Sub ExchangeRateInForceOnADateIsTheLatestOneFromBeforeIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsExchangeRate.SaveExchangeRate(New cls_FMS_ExchangeRate With {.CurrencyID = 7, .ExchangeRate = 0.651234, .EffectiveDateTime = #3/1/2026#}, typConnection))
+        Assert.True(clsExchangeRate.SaveExchangeRate(New cls_FMS_ExchangeRate With {.CurrencyID = 7, .ExchangeRate = 0.66, .EffectiveDateTime = #3/15/2026#}, typConnection))
+        ' Saving the rate of the same day again replaces it.
+        Assert.True(clsExchangeRate.SaveExchangeRate(New cls_FMS_ExchangeRate With {.CurrencyID = 7, .ExchangeRate = 0.67, .EffectiveDateTime = #3/15/2026#}, typConnection))
+
+        Assert.Equal(0.651234D, clsExchangeRate.GetExchangeRateValue(7, #3/14/2026 11:00:00 PM#, typConnection))
+        Assert.Equal(0.67D, clsExchangeRate.GetExchangeRateValue(7, #3/20/2026#, typConnection))
+        Assert.Equal(0D, clsExchangeRate.GetExchangeRateValue(7, #2/20/2026#, typConnection))
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_ExchangeRate]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceRunIsMarkedInvoicedOnceNoPreInvoiceOfItRemains()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsInvoiceRun.InsertFMS_InvoiceRun(New cls_FMS_InvoiceRun With {.RunNo = "RUN-3", .RunDate = #3/31/2026#, .FromDate = #3/1/2026#, .UpToDate = #3/31/2026#}, typConnection))
+        Dim typRun As cls_FMS_InvoiceRun = clsInvoiceRun.GetFMS_InvoiceRun(" WHERE [RunNo] = 'RUN-3'", typConnection)
+        Assert.Equal(#3/1/2026#, typRun.FromDate)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_PreInvoiceHeader] ([InvoiceRunID]) VALUES (@RunID)", New Hashtable From {{"@RunID", typRun.ID}}))
+        Dim lPreInvoiceID As Long = typConnection.dbcConnector.Identity()
+
+        Assert.True(clsInvoiceRun.UpdateInvoiceRunInvoicedFlag(typRun.ID, typConnection))
+        Assert.Equal(DBConnector.YesNoType.No, clsInvoiceRun.GetFMS_InvoiceRun(typRun.ID, typConnection).Invoiced)
+        Assert.True(typConnection.dbcConnector.ExecSQL("DELETE FROM [FMS_PreInvoiceHeader] WHERE [ID] = @ID", New Hashtable From {{"@ID", lPreInvoiceID}}))
+        Assert.True(clsInvoiceRun.UpdateInvoiceRunInvoicedFlag(typRun.ID, typConnection))
+        Assert.Equal(DBConnector.YesNoType.Yes, clsInvoiceRun.GetFMS_InvoiceRun(typRun.ID, typConnection).Invoiced)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StandingJournalIsSavedWithItsLinesAndItsCodeIsTaken()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typHeader As New cls_FMS_StandingJNLHeader With {.StandingJNLCode = "RENT", .JournalDescription = "Monthly rent", .Amount = 1200, .Active = 1}
+        Assert.True(clsStandingJNLHeader.InsertFMS_StandingJNLHeader(typHeader, typConnection))
+        Dim lHeaderID As Long = clsStandingJNLHeader.GetFMS_StandingJNLHeader(" WHERE [StandingJNLCode] = 'RENT'", typConnection).ID
+        Assert.True(clsStandingJNLDetail.InsertFMS_StandingJNLDetail(New cls_FMS_StandingJNLDetail With {.JournalHeaderID = lHeaderID, .JournalLineNo = 1, .GL_AccountID = 61, .Amount = 1200, .Description = "Rent"}, typConnection))
+        Assert.True(clsStandingJNLDetail.InsertFMS_StandingJNLDetail(New cls_FMS_StandingJNLDetail With {.JournalHeaderID = lHeaderID, .JournalLineNo = 2, .GL_AccountID = 10, .Amount = -1200, .Description = "Bank"}, typConnection))
+
+        Dim typRead As cls_FMS_StandingJNLHeader = clsStandingJNLHeader.GetFMS_StandingJNLHeader(lHeaderID, typConnection)
+        Assert.Equal("Monthly rent", typRead.JournalDescription)
+        Assert.Equal(2, clsStandingJNLDetail.GetStandingJNLDetail_Dataview(lHeaderID, typConnection).Count)
+        typRead.LastUsedDate = #3/31/2026#
+        Assert.True(clsStandingJNLHeader.UpdateLastUsedDate_FMS_StandingJNL(typRead, typConnection))
+        Assert.Equal(#3/31/2026#, clsStandingJNLHeader.GetFMS_StandingJNLHeader(lHeaderID, typConnection).LastUsedDate)
+        Assert.True(clsStandingJNL.IsExist_FMS_StandingJournal("RENT", typConnection))
+        Assert.False(clsStandingJNL.IsExist_FMS_StandingJournal("RENT", typConnection, lHeaderID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReconciliationExtraTemplateIsSavedAndItsCodeIsTaken()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTemplate As New cls_FMS_ReconciliationExtraTemplate With {.TemplateCode = "FEES", .TemplateDescription = "Monthly bank fees", .BankAccountID = 3, .GLAccountID = 62, .Amount = 12.5D, .Description = "Account keeping fee"}
+        Assert.True(clsReconciliationExtraTemplate.InsertFMS_ReconciliationExtraTemplate(typTemplate, typConnection))
+
+        Dim typRead As cls_FMS_ReconciliationExtraTemplate = clsReconciliationExtraTemplate.GetFMS_ReconciliationExtraTemplate(" WHERE [TemplateCode] = 'FEES'", typConnection)
+        Assert.Equal("Monthly bank fees", typRead.TemplateDescription)
+        Assert.Equal(12.5D, typRead.Amount)
+        typRead.Amount = 15
+        Assert.True(clsReconciliationExtraTemplate.UpdateFMS_ReconciliationExtraTemplate(typRead, typConnection))
+        Assert.Equal(15D, clsReconciliationExtraTemplate.GetFMS_ReconciliationExtraTemplate(typRead.ID, typConnection).Amount)
+        Assert.True(clsReconciliationExtraTemplate.IsExist_FMS_ReconciliationExtraTemplate("FEES", 0, typConnection))
+        Assert.False(clsReconciliationExtraTemplate.IsExist_FMS_ReconciliationExtraTemplate("FEES", typRead.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
