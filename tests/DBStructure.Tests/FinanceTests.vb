@@ -34,7 +34,7 @@ Public Class FinanceTests
     End Sub
 
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving a debtor's addresses calls no geocoder.</summary>
-    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+    Friend Shared Function ConnectWithoutGeocoding() As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
         Dim colParameters As New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}
@@ -183,6 +183,33 @@ Public Class FinanceTests
 
         Assert.Equal(1124.5, clsDebtor.GetDebtor(typDebtor.ID, typConnection, True).CurrentBalance)
         Assert.Equal(0L, clsDebtor.GetDebtor(typDebtor.ID + 1, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorAndCreditorKeepTheirGLAccountsAndHowTheyAreSentDocuments()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim lSalesID As Long = LedgerTests.AddGLAccount(typConnection, "4000")
+        Dim lExpenseID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
+        Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
+        Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}
+        typDebtor.DebtorGLAccounts = {New cls_DebtorGLAccount With {.GLAccountID = lSalesID, .GLLocationID = lLocationID}}
+        typDebtor.DebtorCommsDetails = {New cls_DebtorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID}}
+        Dim typCreditor As New cls_Creditor With {.Code = "C010", .Name = "Fresh Produce"}
+        typCreditor.CreditorGLAccounts = {New cls_CreditorGLAccount With {.GLAccountID = lExpenseID, .GLLocationID = lLocationID}}
+        typCreditor.CreditorCommsDetails = {New cls_CreditorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID}}
+
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsCreditor.InsertCreditor(typCreditor, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typDebtorGL As cls_DebtorGLAccount = Assert.Single(clsDebtorGLAccount.GetDebtorGLAccounts(typDebtor.ID, typConnection))
+        Assert.Equal(lSalesID, typDebtorGL.GLAccountID)
+        Assert.Equal("4000", typDebtorGL._GLAccount)
+        Assert.Equal(lEmailID, clsDebtorCommsDetails.GetDebtorCommsDetails(" WHERE [DebtorID] = " & typDebtor.ID, typConnection).DeliveryMethodID)
+        Assert.Equal(lExpenseID, Assert.Single(clsCreditorGLAccount.GetCreditorGLAccounts(typCreditor.ID, typConnection)).GLAccountID)
+        Assert.Equal(lInvoicesID, clsCreditorCommsDetails.GetCreditorCommsDetails(" WHERE [CreditorID] = " & typCreditor.ID, typConnection).ExportMailingTypeID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
