@@ -3744,7 +3744,7 @@ CREATE TABLE [FML_BatchCardCompletion] (
     [BatchCardID] INT NULL, [ProductID] INT NULL, [WarehouseID] INT NULL, [EstimatedQty] DECIMAL(18,4) NULL, [ActualQty] DECIMAL(18,4) NULL,
     [CompletionDate] DATETIME NULL, [GradeID] INT NULL, [IsReversed] INT NULL, [PackageDetailImportID] INT NULL, [PackageNumberID] INT NULL,
     [ProductCost] DECIMAL(18,4) NULL, [ReverseCompletionID] INT NULL, [SerialBatch] NVARCHAR(50) NULL, [ShiftID] INT NULL, [UOMID] INT NULL,
-    [UseByDate] DATETIME NULL, [WorkCentreID] INT NULL
+    [UseByDate] DATETIME NULL, [WorkCentreID] INT NULL, [MfgDate] DATETIME NULL
 )
 GO
 
@@ -4514,7 +4514,24 @@ GO
 
 CREATE TABLE [FML_MasterBatch] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [BatchNumber] NVARCHAR(20) NULL, [Notes] NVARCHAR(MAX) NULL
+    [BatchNumber] NVARCHAR(20) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [FMWorkCentreID] INT NOT NULL DEFAULT 0,
+    [ScheduleStartDate] DATETIME NULL,
+    [ScheduleDueDate] DATETIME NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ProcedureID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [TopMostMasterBatchID] INT NOT NULL DEFAULT 0,
+    [DoNotSchedule] INT NOT NULL DEFAULT 0
 )
 GO
 -- The GL chart: a [FMS_GL_Account] joins an account ([FMS_Account], names by language in [FMS_Account_ML]);
@@ -4824,7 +4841,8 @@ CREATE TABLE [MFG_JobCompleteLine] (
     [UserID] INT NOT NULL DEFAULT 0,
     [EmployeeID] INT NOT NULL DEFAULT 0,
     [EnteredDate] DATETIME NULL,
-    [JobID] INT NOT NULL DEFAULT 0
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [MFG_JobPartsUsed] (
@@ -4897,6 +4915,960 @@ GO
 -- (issue 15 writes here)
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)
+-- Employees (clsEmployee) and their names by language; time cards and shift notes point at them.
+CREATE TABLE [Employee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeTypeID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [IsCounterStaff] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [PricingDebtorID] INT NOT NULL DEFAULT 0,
+    [CardNumber] NVARCHAR(255) NULL,
+    [MaxDiscount] FLOAT NOT NULL DEFAULT 0,
+    [DefaultWarehouseID] INT NOT NULL DEFAULT 0,
+    [DefaultDepotID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Employee_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL
+)
+GO
+-- QA questions with their multiple-choice options, and the question sets that list them (clsQA_Question, clsQA_QuestionSet).
+CREATE TABLE [QA_Question] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Question] NVARCHAR(255) NULL,
+    [AnswerType] INT NOT NULL DEFAULT 0,
+    [ExpectedAnswerFrom] FLOAT NOT NULL DEFAULT 0,
+    [ExpectedAnswerTo] FLOAT NOT NULL DEFAULT 0,
+    [AnswerRequiredFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectPrompt] NVARCHAR(255) NULL,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [SpawnCorrectQuestionID] INT NOT NULL DEFAULT 0,
+    [SpawnIncorrectQuestionID] INT NOT NULL DEFAULT 0,
+    [DataFieldLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionMultipleChoice] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0,
+    [OptionText] NVARCHAR(255) NULL,
+    [CorrectFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectPrompt] NVARCHAR(255) NULL,
+    [SelectedQuestionID] INT NOT NULL DEFAULT 0,
+    [UnSelectedQuestionID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionSet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ExternalReference] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [IsDefaultForType] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionSetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0
+)
+GO
+-- QA answers (pre-trip checks through QA) and their lines, one per question.
+CREATE TABLE [QA_Answer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [AnswerTime] DATETIME NULL,
+    [SignatureImage] VARBINARY(MAX) NULL
+)
+GO
+CREATE TABLE [QA_AnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [AnswerValue] INT NOT NULL DEFAULT 0,
+    [PreTripAnswerID] INT NOT NULL DEFAULT 0,
+    [GPSAnswerValue] INT NOT NULL DEFAULT 0,
+    [ManualEditFlag] INT NOT NULL DEFAULT 0
+)
+GO
+-- QA master properties, the property sets that group them, and the values recorded for a product batch.
+CREATE TABLE [QA_MasterProperties] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Property] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [CategoryPID] INT NOT NULL DEFAULT 0,
+    [SectionText] NVARCHAR(255) NULL,
+    [SectionPID] INT NOT NULL DEFAULT 0,
+    [CategoryText] NVARCHAR(255) NULL,
+    [ValueTypePID] INT NOT NULL DEFAULT 0,
+    [ValueRequiredFlag] INT NOT NULL DEFAULT 0,
+    [ExampleTextValue] NVARCHAR(255) NULL,
+    [DisplayOrder] FLOAT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [UnitTypeID] INT NOT NULL DEFAULT 0,
+    [ShortDesc] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [QA_PropertySet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertySetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PropertySetID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertyValue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(255) NULL,
+    [MfgDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertyValueLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PropertyValueID] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [ValueText] NVARCHAR(255) NULL,
+    [ValueNumber] FLOAT NOT NULL DEFAULT 0,
+    [ValueNotes] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [QA_ProductLabTest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [LabTestID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Production QA: answers to a question set for a batch card, work centre or equipment, positive release, QC interval readings (t0..t23).
+CREATE TABLE [FML_QAAnswer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [AnswerDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EquipmentID] INT NOT NULL DEFAULT 0,
+    [PositiveReleaseHeaderID] INT NOT NULL DEFAULT 0,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [AnswerIndex] INT NOT NULL DEFAULT 0,
+    [AllAnswersAcceptable] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [SupervisorSignID] INT NOT NULL DEFAULT 0,
+    [SupervisorSignDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_QAAnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_QAAnswerID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineID] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [Question] NVARCHAR(255) NULL,
+    [AnswerType] INT NOT NULL DEFAULT 0,
+    [AnswerText] NVARCHAR(MAX) NULL,
+    [AnswerNumber] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [QuestionSetLineNo] INT NOT NULL DEFAULT 0,
+    [SpawnedFromQuestionID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_PositiveReleaseHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [MfgDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderNo] NVARCHAR(255) NULL,
+    [Printed] INT NOT NULL DEFAULT 0,
+    [Released] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_QCIntervalRecord] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [AnswerDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [AnswerIndex] INT NOT NULL DEFAULT 0,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [IntervalStartTime] DATETIME NULL,
+    [IntervalMinutes] INT NOT NULL DEFAULT 0,
+    [NumberOfIntervals] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [SupervisorSignID] INT NOT NULL DEFAULT 0,
+    [SupervisorSignDate] DATETIME NULL,
+    [FinishedProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_QCIntervalRecordLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_QCIntervalRecordID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [Question] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [t0] NVARCHAR(255) NULL,
+    [t1] NVARCHAR(255) NULL,
+    [t2] NVARCHAR(255) NULL,
+    [t3] NVARCHAR(255) NULL,
+    [t4] NVARCHAR(255) NULL,
+    [t5] NVARCHAR(255) NULL,
+    [t6] NVARCHAR(255) NULL,
+    [t7] NVARCHAR(255) NULL,
+    [t8] NVARCHAR(255) NULL,
+    [t9] NVARCHAR(255) NULL,
+    [t10] NVARCHAR(255) NULL,
+    [t11] NVARCHAR(255) NULL,
+    [t12] NVARCHAR(255) NULL,
+    [t13] NVARCHAR(255) NULL,
+    [t14] NVARCHAR(255) NULL,
+    [t15] NVARCHAR(255) NULL,
+    [t16] NVARCHAR(255) NULL,
+    [t17] NVARCHAR(255) NULL,
+    [t18] NVARCHAR(255) NULL,
+    [t19] NVARCHAR(255) NULL,
+    [t20] NVARCHAR(255) NULL,
+    [t21] NVARCHAR(255) NULL,
+    [t22] NVARCHAR(255) NULL,
+    [t23] NVARCHAR(255) NULL
+)
+GO
+-- Procedures (clsProcedure): the header per formula and issue, its lines, history, and the standard comments lines may show.
+CREATE TABLE [FML_Procedure] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DefaultEntry] INT NOT NULL DEFAULT 0,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [IssueNo] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [FGWarehouseID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Hours] FLOAT NOT NULL DEFAULT 0,
+    [OverheadHours] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_ProcedureLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] INT NOT NULL DEFAULT 0,
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [CommentID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [ProcedureID] INT NOT NULL DEFAULT 0,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [FML_ProcedureHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LogWhen] DATETIME NULL,
+    [Action] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ProcedureID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_StdComment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [FML_StdComment_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StdCommentID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+-- Containers a formula may be filled into.
+CREATE TABLE [FML_Container] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Capacity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Type] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [KiloCapacityFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_ContainerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_FormulaContainer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Batch card parts: finished products, completion parts, load sequences, over-completion log, packages, staff and the plan header.
+CREATE TABLE [FML_BatchCardProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickedQty] FLOAT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EstimatedQty] FLOAT NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [SOHEstimatedQty] FLOAT NOT NULL DEFAULT 0,
+    [SOHCompletedQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardCompletePart] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [BatchCompletionID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [MixName] NVARCHAR(255) NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [IssueNo] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardLoadSeq] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SeqPickedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [ReadyToLoad] INT NOT NULL DEFAULT 0,
+    [SplitOriginalID] INT NOT NULL DEFAULT 0,
+    [SeqUsedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DoNotLoad] INT NOT NULL DEFAULT 0,
+    [Sequence] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL,
+    [EndTime] DATETIME NULL,
+    [BatchHasBeenSplit] INT NOT NULL DEFAULT 0,
+    [ThisLoadComplete] INT NOT NULL DEFAULT 0,
+    [LoadFullyUsed] INT NOT NULL DEFAULT 0,
+    [UsedForOutputQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OutputQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OutputUOMID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardOverCompLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [DateLogged] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [TotalCompletionQty] FLOAT NOT NULL DEFAULT 0,
+    [TotalIssued] FLOAT NOT NULL DEFAULT 0,
+    [CompletionQty] FLOAT NOT NULL DEFAULT 0,
+    [RequiredQty] FLOAT NOT NULL DEFAULT 0,
+    [AvailableQty] FLOAT NOT NULL DEFAULT 0,
+    [BatchOverCompPerc] FLOAT NOT NULL DEFAULT 0,
+    [OverallPercOver] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PackageNumberID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardStaff] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_BatchCardStaffEmployee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardStaffID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPlanHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TopMostMasterBatchID] INT NOT NULL DEFAULT 0,
+    [MasterBatchID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [UsingStartDate] DATETIME NULL,
+    [UsingDueDate] DATETIME NULL,
+    [UsingStartASAP] INT NOT NULL DEFAULT 0,
+    [UsingHaveReadyBy] INT NOT NULL DEFAULT 0,
+    [DateScheduleRun] DATETIME NULL,
+    [ScheduledByUserID] INT NOT NULL DEFAULT 0,
+    [DateScheduleUpdated] DATETIME NULL,
+    [UpdatedByUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Batch pick jobs: lines, the batches and bins picked, and the finished products.
+CREATE TABLE [FML_BatchPickJobLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [MixName] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [IsPackaging] INT NOT NULL DEFAULT 0,
+    [IsPrePack] INT NOT NULL DEFAULT 0,
+    [NeededQty] FLOAT NOT NULL DEFAULT 0,
+    [NeededSOHQty] FLOAT NOT NULL DEFAULT 0,
+    [PendingQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPickJobBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [PendingQty] FLOAT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [MfgDate] DATETIME NULL,
+    [BatchPickJobLineID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPickJobFinProd] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [PickQty] FLOAT NOT NULL DEFAULT 0,
+    [SOHPickQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Equipment with its properties, downtime, shift notes and the touch screen logs.
+CREATE TABLE [FML_Equipment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Model] NVARCHAR(255) NULL,
+    [Serial] NVARCHAR(255) NULL,
+    [PartNumber] NVARCHAR(255) NULL,
+    [Manufacturer] NVARCHAR(255) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [PurchaseDate] DATETIME NULL,
+    [EquipImage] VARBINARY(MAX) NULL,
+    [GeneralPropSetID] INT NOT NULL DEFAULT 0,
+    [TestingQuSetID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_EquipProperty] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EquipmentID] INT NOT NULL DEFAULT 0,
+    [PropertySetID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [UpdatedDate] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_EquipPropertyLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EquipPropertyID] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [ValueText] NVARCHAR(255) NULL,
+    [ValueNumber] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_Downtime] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ShiftStartTime] DATETIME NULL,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL,
+    [EndTime] DATETIME NULL,
+    [Reason] NVARCHAR(255) NULL,
+    [DurationMinutes] INT NOT NULL DEFAULT 0,
+    [ReasonCodePID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [FML_QAAnswerID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_Notes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [ShiftStartDate] DATETIME NULL,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [NoteType] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [FML_TSBatchLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [CurrentUserID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_TSTimeCardUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL,
+    [TimeCardsUpdatedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_TSTimeCardUpdateDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_TSTimeCardUpdateID] INT NOT NULL DEFAULT 0,
+    [MFG_TimeCardID] INT NOT NULL DEFAULT 0,
+    [HoursAdded] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Routing (clsRoutingDetail): the routing of a BOM, its operations and their standard comments.
+CREATE TABLE [MFG_RoutingDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [DefaultEntry] INT NOT NULL DEFAULT 0,
+    [IssueNo] INT NOT NULL DEFAULT 0,
+    [BatchSize] FLOAT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [FGWarehouseID] INT NOT NULL DEFAULT 0,
+    [BudgetHours] FLOAT NOT NULL DEFAULT 0,
+    [BudgetAmount] FLOAT NOT NULL DEFAULT 0,
+    [DebitMaterial] INT NOT NULL DEFAULT 0,
+    [CreditFinishedGoods] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_RoutingOperation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SetupHours] FLOAT NOT NULL DEFAULT 0,
+    [FabricationHours] FLOAT NOT NULL DEFAULT 0,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL,
+    [OperationNo] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [OperationDesc] NVARCHAR(255) NULL,
+    [RoutingDetailID] INT NOT NULL DEFAULT 0,
+    [BOMNodeID] INT NOT NULL DEFAULT 0,
+    [ProcessUnitCost] FLOAT NOT NULL DEFAULT 0,
+    [ProcessTotalCost] FLOAT NOT NULL DEFAULT 0,
+    [DrawingReference] NVARCHAR(255) NULL,
+    [UnitLength] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitWidth] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OperationTypeID] INT NOT NULL DEFAULT 0,
+    [CommentID] INT NOT NULL DEFAULT 0,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [MoveTo] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [MFG_StdComment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [MFG_StdComment_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StdCommentID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+-- MFG pick jobs: the header, lines and the batches and bins picked.
+CREATE TABLE [MFG_PickJob] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickNumber] NVARCHAR(255) NULL,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PickDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [PickQty] FLOAT NOT NULL DEFAULT 0,
+    [OutstandingFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_PickJobLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickJobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_PickJobBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickJobID] INT NOT NULL DEFAULT 0,
+    [PickJobLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Time cards by employee, job or batch card, and their start/finish details.
+CREATE TABLE [MFG_TimeCard] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UpdatedFlag] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [TimeCardDate] DATETIME NULL,
+    [NormalHours] FLOAT NOT NULL DEFAULT 0,
+    [TimeHalfHours] FLOAT NOT NULL DEFAULT 0,
+    [DoubleHours] FLOAT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [WorkedFullShiftFlag] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_TimeCardDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TimeCardID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [TimeCardDetailTypePID] INT NOT NULL DEFAULT 0,
+    [TimeCardUpdatedFlag] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL
+)
+GO
+-- Cost updates (clsMFG_CostUpdate): the run and its recommended costs per product.
+CREATE TABLE [MFG_CostUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FolioNo] NVARCHAR(255) NULL,
+    [UpdateNo] NVARCHAR(255) NULL,
+    [CostDate] DATETIME NULL,
+    [ReportGroupID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [UpdatedSinceDate] DATETIME NULL,
+    [ManufactSinceFlag] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DefaultMethod] INT NOT NULL DEFAULT 0,
+    [ShowTheoryCols] INT NOT NULL DEFAULT 0,
+    [ShowLastActualCols] INT NOT NULL DEFAULT 0,
+    [ShowAverageCols] INT NOT NULL DEFAULT 0,
+    [ShowVarianceCols] INT NOT NULL DEFAULT 0,
+    [ShowMaterial] INT NOT NULL DEFAULT 0,
+    [ShowLabour] INT NOT NULL DEFAULT 0,
+    [ShowOverhead] INT NOT NULL DEFAULT 0,
+    [ShowExternal] INT NOT NULL DEFAULT 0,
+    [ShowPackaging] INT NOT NULL DEFAULT 0,
+    [ShowTotal] INT NOT NULL DEFAULT 0,
+    [FormulaFlag] INT NOT NULL DEFAULT 0,
+    [CustomerCostFlag] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [CustomerStockOnly] INT NOT NULL DEFAULT 0,
+    [AddPercToMaterialCost] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_CostUpdateLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [CostUpdateID] INT NOT NULL DEFAULT 0,
+    [UpdateFlag] INT NOT NULL DEFAULT 0,
+    [ManualFlag] INT NOT NULL DEFAULT 0,
+    [RecommMaterialCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommLabourCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommOverheadCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommExternalCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommPackagingCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommTotalCost] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Work centre bin ranges, chassis, floor plans and job product colours.
+CREATE TABLE [MFG_WorkCentreBins] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Ranking] INT NOT NULL DEFAULT 0,
+    [BinLocationFromID] INT NOT NULL DEFAULT 0,
+    [BinLocationToID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_Chassis] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [PlyColourID] INT NOT NULL DEFAULT 0,
+    [CushionColourID] INT NOT NULL DEFAULT 0,
+    [Awning] INT NOT NULL DEFAULT 0,
+    [ChassisTypeID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_FloorPlan] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SecondDescription] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_JobProductColour] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ProductColourObjectID] INT NOT NULL DEFAULT 0,
+    [ProductMaterialID] INT NOT NULL DEFAULT 0,
+    [IsAllMaterials] INT NOT NULL DEFAULT 0,
+    [ProductColourID] INT NOT NULL DEFAULT 0,
+    [AutoSubstituteOnChangeOfColour] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Production lines: years, calendar periods and days, cycles with their lines and variants, product groups, and the production schedule.
+CREATE TABLE [MFG_ProductionLineYear] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [Name] NVARCHAR(255) NULL,
+    [EndDate] DATETIME NULL,
+    [NoOfPeriods] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ParentYearID] INT NOT NULL DEFAULT 0,
+    [RevisionNumber] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCalendar] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineYearID] INT NOT NULL DEFAULT 0,
+    [PeriodCode] NVARCHAR(255) NULL,
+    [PeriodStartDate] DATETIME NULL,
+    [PeriodEndDate] DATETIME NULL,
+    [PeriodName] NVARCHAR(255) NULL,
+    [PeriodShortName] NVARCHAR(255) NULL,
+    [PeriodStatusID] INT NOT NULL DEFAULT 0,
+    [DefaultDailyQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DefaultDailyStages] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineDay] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineYearID] INT NOT NULL DEFAULT 0,
+    [DayDate] DATETIME NULL,
+    [UnAvailableStatusID] INT NOT NULL DEFAULT 0,
+    [DefaultDailyQty] INT NOT NULL DEFAULT 0,
+    [DefaultDailyStages] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycle] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductLineID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Revision] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycleLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [Position] INT NOT NULL DEFAULT 0,
+    [Qty] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductLineCycleID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycleVariant] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [Position] INT NOT NULL DEFAULT 0,
+    [Qty] INT NOT NULL DEFAULT 0,
+    [ProductLineCycleLineID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionSchedule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ScheduleDate] DATETIME NULL,
+    [VIN] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [RunNumber] NVARCHAR(255) NULL,
+    [OnLineDate] DATETIME NULL,
+    [OffLineDate] DATETIME NULL,
+    [OnLineSequence] INT NOT NULL DEFAULT 0,
+    [AssemblyOrder] INT NOT NULL DEFAULT 0,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [IsRecalculateDates] INT NOT NULL DEFAULT 0,
+    [IsCancelled] INT NOT NULL DEFAULT 0,
+    [ProductionLineCycleVariantID] INT NOT NULL DEFAULT 0
+)
+GO
+
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
