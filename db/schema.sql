@@ -1794,7 +1794,27 @@ CREATE TABLE [WMS_SupplierProduct] (
     [Ranking] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
     [MinOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TariffCode] NVARCHAR(255) NULL,
+    [LeadTime] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductCode] NVARCHAR(255) NULL,
+    [ProductDescription] NVARCHAR(255) NULL,
+    [FreightDetails] NVARCHAR(255) NULL,
+    [Comments] NVARCHAR(MAX) NULL,
+    [ImportDutyPct] FLOAT NOT NULL DEFAULT 0,
+    [PurchaseFreightPct] FLOAT NOT NULL DEFAULT 0,
+    [ApprovalStatusID] INT NOT NULL DEFAULT 0,
+    [ApprovedDate] DATETIME NULL,
+    [ReviewDate] DATETIME NULL,
+    [ApprovalNotes] NVARCHAR(255) NULL,
+    [DelivMo] INT NOT NULL DEFAULT 0,
+    [DelivTu] INT NOT NULL DEFAULT 0,
+    [DelivWe] INT NOT NULL DEFAULT 0,
+    [DelivTh] INT NOT NULL DEFAULT 0,
+    [DelivFr] INT NOT NULL DEFAULT 0,
+    [DelivSa] INT NOT NULL DEFAULT 0,
+    [DelivSu] INT NOT NULL DEFAULT 0,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [POSGroup] (
@@ -4915,6 +4935,17 @@ GO
 -- (issue 15 writes here)
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)
+-- shared with services: who created, saved or verified a record (clsUserUpdateLog); ReferenceTypeID names the kind of record, UserUpdateTypeID holds eUserUpdateType.
+CREATE TABLE [UserUpdateLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceSubID] INT NOT NULL DEFAULT 0,
+    [UserUpdateTypeID] INT NOT NULL DEFAULT 0,
+    [UpdateDate] DATETIME NULL,
+    [UpdateUserID] INT NOT NULL DEFAULT 0
+)
+GO
 -- Employees (clsEmployee) and their names by language; time cards and shift notes point at them.
 CREATE TABLE [Employee] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

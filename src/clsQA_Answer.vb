@@ -42,6 +42,67 @@ Public Class clsQA_Answer
 
 
 
+    ''' <summary>
+    ''' Replaces every pre-trip answer linked to this diary's lines. It inserts each answer, then
+    ''' its answer lines, then links it to a diary line. It returns False at the first failed step;
+    ''' answers saved before that step stay in place.
+    ''' </summary>
+    Public Shared Function SaveQA_Answers(ByVal typWorkDiary As cls_TMS_WorkDiary, ByVal typConnection As clsConnectionVars) As Boolean
+        Dim bOK As Boolean
+        Dim iNumPreTripAnswers, iNumDiaryLines As Integer
+        Dim sSQL As String = ""
+        Dim ccolParameters As New Hashtable
+
+
+        Try
+            'Rollback the current lines
+            sSQL = clsQA_Answer.GetSQL_RollbackPreTripAnswers(typWorkDiary.ID, typConnection)
+            bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
+            If Not bOK Then Return False
+
+            ' With no answers to save, bOK keeps the rollback result, so the method returns True.
+            For iNumPreTripAnswers = 0 To typWorkDiary.PreTripAnswers.Count - 1
+
+                ' The "?" key matches the placeholder that GetSQL_Insert_QA_Answer writes only
+                ' when an image exists. The parameters are passed only in that case.
+                If Not typWorkDiary.PreTripAnswers(iNumPreTripAnswers).SignatureImage Is Nothing Then ccolParameters("?") = clsImages.ImageToBytes(typWorkDiary.PreTripAnswers(iNumPreTripAnswers).SignatureImage, eImageDocType.TripAnsSignature, typConnection)
+
+                'Insert a row into the QA_Answer table
+                Dim typPreTripAnswer As cls_TMS_PreTripAnswer = typWorkDiary.PreTripAnswers(iNumPreTripAnswers)
+                sSQL = clsQA_Answer.GetSQL_Insert_QA_Answer(New cls_QA_Answer With {.AnswerTime = typPreTripAnswer.AnswerTime, .VehicleTypeID = typPreTripAnswer.VehicleTypeID, .QuestionSetID = typPreTripAnswer.QuestionSetID, .SignatureImage = typPreTripAnswer.SignatureImage}, typWorkDiary.TimeZoneID, typConnection)
+                If Not typWorkDiary.PreTripAnswers(iNumPreTripAnswers).SignatureImage Is Nothing Then
+                    bOK = typConnection.dbcConnector.ExecTransaction(sSQL, ccolParameters)
+                Else
+                    bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
+                End If
+                If Not bOK Then Exit For
+
+                ' Read straight after the insert, before SaveQA_AnswerLines runs, because the
+                ' answer lines need this new ID.
+                typWorkDiary.PreTripAnswers(iNumPreTripAnswers).ID = typConnection.dbcConnector.Identity
+
+
+                'Save the actual QA_AnswerLines data
+                bOK = clsQA_AnswerLine.SaveQA_AnswerLines(typWorkDiary.PreTripAnswers(iNumPreTripAnswers), typConnection)
+                If Not bOK Then Exit For
+
+                'Update the work diary line with this Pre-Trip Answer ID
+                For iNumDiaryLines = 0 To typWorkDiary.DiaryLines.Count - 1
+                    If typWorkDiary.DiaryLines(iNumDiaryLines).LineTime = typWorkDiary.PreTripAnswers(iNumPreTripAnswers).AnswerTime Then
+                        typWorkDiary.DiaryLines(iNumDiaryLines).PreTripAnswerID = typWorkDiary.PreTripAnswers(iNumPreTripAnswers).ID
+                        Exit For
+                    End If
+                Next
+            Next
+
+            Return bOK
+        Catch excError As Exception
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, excError, MsgBoxStyle.Critical)
+            Return False
+        End Try
+    End Function
+
+
     Public Shared Function GetSQL_Insert_QA_Answer(ByVal typQA_Answer As cls_QA_Answer, ByVal lTimeZoneID As Long, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL As String = ""
 
@@ -126,7 +187,7 @@ Public Class clsQA_Answer
         Try
             ' The answer-line delete comes first in the same batch. It runs before the parent
             ' answers are removed, while the join through TMS_WorkDiaryLine can still find them.
-            sSQL = clsPreTripAnswerLine.GetSQL_RollbackPreTripAnswerLines(lWorkDiaryID, typConnection)
+            sSQL = clsQA_AnswerLine.GetSQL_RollbackPreTripAnswerLines(lWorkDiaryID, typConnection)
             sSQL &= " DELETE [QA_Answer] FROM [QA_Answer] "
             sSQL &= " INNER JOIN TMS_WorkDiaryLine ON TMS_WorkDiaryLine.PreTripAnswerID = QA_Answer.ID "
             sSQL = sSQL & " WHERE TMS_WorkDiaryLine.WorkDiaryID = " & CStr(lWorkDiaryID)

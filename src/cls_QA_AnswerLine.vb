@@ -106,6 +106,39 @@ Public Class clsQA_AnswerLine
 
     End Function
 
+    ''' <summary>
+    ''' Save the Lines of a work diary's Pre-Trip Answer as QA answer lines. ID of the answer must have been saved already.
+    ''' </summary>
+    Public Shared Function SaveQA_AnswerLines(typPreTripAnswer As cls_TMS_PreTripAnswer, typConnection As clsConnectionVars) As Boolean
+        Try
+
+            Dim strSQL As String = ""
+            Dim iCounter As Integer
+
+            Dim blnInsertResult As Boolean = False
+            For iCounter = 0 To typPreTripAnswer.AnswerLines.Count - 1
+                typPreTripAnswer.AnswerLines(iCounter).PreTripAnswerID = typPreTripAnswer.ID
+
+                Dim typLine As cls_TMS_PreTripAnswerLine = typPreTripAnswer.AnswerLines(iCounter)
+                strSQL = GetSQL_Insert_QA_AnswerLine(New cls_QA_AnswerLine With {.LineNo = typLine.LineNo, .QuestionID = typLine.QuestionID, .AnswerValue = typLine.AnswerValue, .PreTripAnswerID = typLine.PreTripAnswerID, .GPSAnswerValue = typLine.GPSAnswerValue, .ManualEditFlag = typLine.ManualEditFlag}, typConnection)
+
+                blnInsertResult = typConnection.dbcConnector.ExecTransaction(strSQL)
+
+                If Not blnInsertResult Then
+                    Exit For
+                End If
+
+            Next
+
+            Return blnInsertResult
+
+        Catch ex As Exception
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, vbCritical)
+            Return False
+        End Try
+
+    End Function
+
     '3.0 SQL
     '----------------------------------------------------------------------------------
     Public Shared Function GetSQL_Insert_QA_AnswerLine(typQA_AnswerLine As cls_QA_AnswerLine, typConnection As clsConnectionVars) As String
