@@ -5234,6 +5234,10 @@ CREATE TABLE [FML_QCIntervalRecordLine] (
     [t23] NVARCHAR(255) NULL
 )
 GO
+-- The kinds of procedure line (clsProcedureLineTypeVar): NumField1 holds eProcedureLineType.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PROCEDURE_LINE_TYPE', 'PROD', 'Product', 1),
+    ('PROCEDURE_LINE_TYPE', 'STD', 'Standard comment', 2), ('PROCEDURE_LINE_TYPE', 'FREE', 'Free comment', 3)
+GO
 -- Procedures (clsProcedure): the header per formula and issue, its lines, history, and the standard comments lines may show.
 CREATE TABLE [FML_Procedure] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

@@ -541,8 +541,8 @@ Partial Public Class clsBatchCard
         Try
             Dim strSQL As String = ""
             strSQL = "SELECT TOP 1 ID FROM FML_BatchCard WHERE ID = " & lBatchCardID
-            strSQL &= " AND StatusID IN (" & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Proposed, typConnection, ReturnTypes.Code)
-            strSQL &= "," & clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.Code) & ")"
+            strSQL &= " AND StatusID IN (" & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Proposed, typConnection, ReturnTypes.ID)
+            strSQL &= "," & clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.ID) & ")"
 
             Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
 

@@ -467,7 +467,7 @@ Public Class clsMasterBatch
             If bFromUpdate Then
                 Dim strSQL As String = ""
                 strSQL = "SELECT ID FROM FML_BatchCard WHERE MasterBatchID = " & typFML_MasterBatch.ID
-                strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+                strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
                 Dim dstLines As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLines)
                     Case TrueFalseErrorType.True
@@ -654,9 +654,9 @@ Public Class clsMasterBatch
                 typBC.QtyCompleted = 0
                 typBC.ID = 0
                 If typMasterBatch._IsForecast Then
-                    typBC.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.Code)
+                    typBC.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.ID)
                 Else
-                    typBC.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection, ReturnTypes.Code)
+                    typBC.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection, ReturnTypes.ID)
                 End If
                 bPassedEdits = UpdateChildBatchCard(typBC, typBC._CreateSubBatches, dvWastage, lstUseFormWorkCentres, False, bIsForecast, typConnection, lstExtraMasterBatchIDs, lTopMostMasterBatchID, 0, prgProgress, lblProgress, lstNewBCQty)
                 If Not bPassedEdits Then
@@ -758,7 +758,7 @@ Public Class clsMasterBatch
                 Dim bIsForecast As Boolean = False
                 'Next we update sub batches with quantities already created from ths sub
                 Select Case typBatchCardCopy.StatusID
-                    Case clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.Code), clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.Code)
+                    Case clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.ID), clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.ID)
                         bIsForecast = True
                 End Select
                 bPassedEdits = UpdateChildBatchCards(typBatchCardCopy, lstUseFormWorkCentres, lTopMostMasterBatchID, typBatchCardCopy._CreateAllLevels, bIsForecast, typConnection, prgProgress, lblProgress, lstExtraMasterBatchIDs, lstNewBCQty)
@@ -857,9 +857,9 @@ Public Class clsMasterBatch
                             typBC.QtyCompleted = 0
                             typBC.BatchNumber = typParentBatch._OrigBatchNumber & "-" & typBC._ChildLevel
                             If bIsForecast Then
-                                typBC.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.Code)
+                                typBC.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.ID)
                             Else
-                                typBC.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection, ReturnTypes.Code)
+                                typBC.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection, ReturnTypes.ID)
                             End If
                             bPassedEdits = UpdateChildBatchCard(typBC, bCreateAllLevels, dvWastage, lstUseFormWorkCentres, True, bIsForecast, typConnection, lstExtraMasterBatchIDs, lTopMostMasterBatchID, 0, prgProgress, lblProgress, lstNewBCQty)
                             dblBatchCardQty = dblBatchCardQty - typBC.Quantity
@@ -1026,9 +1026,9 @@ Public Class clsMasterBatch
                 ' The new master batch's status follows the card. Forecast stays Forecast and
                 ' forecast-proposed stays ForecastProposed. Otherwise it becomes ChildWIP when an
                 ' extra-ID list is being collected, and Entered when it is not.
-                If typBatchCard.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.Code) Then
+                If typBatchCard.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.ID) Then
                     newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ReturnTypes.NumField1, False)
-                ElseIf typBatchCard.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.Code) Then
+                ElseIf typBatchCard.StatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.ID) Then
                     newMasterBatch.StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.ProposedForecast, ReturnTypes.NumField1, False)
                 Else
                     If lstExtraMasterBatchIDs IsNot Nothing Then
@@ -1212,7 +1212,7 @@ ExitFrom:
             If Not GetAllChildBatchCardIDs(typMasterBatch.ID, sBatchCardIDsCSL, typConnection) Then
                 Return False
             End If
-            strSQL = "UPDATE FML_BatchCard SET StatusID = " & clsBatchCardStatusVar.GetValue(eNewBCStatus, typConnection, ReturnTypes.Code)
+            strSQL = "UPDATE FML_BatchCard SET StatusID = " & clsBatchCardStatusVar.GetValue(eNewBCStatus, typConnection, ReturnTypes.ID)
             strSQL &= " WHERE FML_BatchCard.ID IN(" & sBatchCardIDsCSL & ")"
             Return clsCommonFunctions.CompleteTransaction(typConnection, strSQL)
         Catch ex As Exception
@@ -1497,7 +1497,7 @@ ExitFrom:
             'Does it have children?
             strSQL = "SELECT TOP 1 ID FROM FML_BatchCard WHERE ParentBatchCardID IN("
             strSQL &= "SELECT ID FROM FML_BatchCard WHERE MasterBatchID = " & typMasterBatch.ID
-            strSQL &= ") AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+            strSQL &= ") AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
             dstLevel = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLevel)
                 Case TrueFalseErrorType.False
@@ -1520,7 +1520,7 @@ ExitFrom:
             End If
 
             '1 Does it have any childern that are not set to scheduled - i.e. that are not already us
-            strSQL = "SELECT TOP 1 ID FROM FML_BatchCard WHERE StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+            strSQL = "SELECT TOP 1 ID FROM FML_BatchCard WHERE StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
             ' True when a card of this master batch is past the entered, forecast and proposed
             ' states. Delete and cancel refuse such batches.
             If BatchCardExistNotScheduled(" AND MasterBatchID = " & typMasterBatch.ID, typConnection) Then
@@ -1536,7 +1536,7 @@ ExitFrom:
             If strChildIDs <> "" Then
 
                 '2 Does it have any childern that are not set to scheduled - i.e. that are not already us
-                strSQL = "SELECT TOP 1 ID FROM FML_BatchCard StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+                strSQL = "SELECT TOP 1 ID FROM FML_BatchCard WHERE StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
                 If BatchCardExistNotScheduled(" AND ID IN(" & strChildIDs & ")", typConnection) Then
                     typMasterBatch._ChildIsNotScheduled = True
                 End If
@@ -1590,11 +1590,11 @@ ExitFrom:
         Try
             Dim strSQL As String = ""
             ' sWhere is appended after the status list and must start with AND.
-            strSQL = "SELECT TOP 1 ID FROM FML_BatchCard WHERE StatusID NOT IN (" & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection, ReturnTypes.Code)
-            strSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
-            strSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.Code)
-            strSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Proposed, typConnection, ReturnTypes.Code)
-            strSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.Code)
+            strSQL = "SELECT TOP 1 ID FROM FML_BatchCard WHERE StatusID NOT IN (" & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection, ReturnTypes.ID)
+            strSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
+            strSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.ID)
+            strSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Proposed, typConnection, ReturnTypes.ID)
+            strSQL &= ", " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.ID)
             strSQL &= ") " & sWhere
             Dim dstBC As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBC)
@@ -1623,8 +1623,8 @@ ExitFrom:
                 Case TrueFalseErrorType.False
                     lStatusID = dstBC.Tables(0).Rows(0)("StatusID")
             End Select
-            If lStatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.Code) _
-            Or lStatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.Code) Then
+            If lStatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection, ReturnTypes.ID) _
+            Or lStatusID = clsBatchCardStatusVar.GetValue(eBatchCardStatus.ForecastProposed, typConnection, ReturnTypes.ID) Then
                 Return True
             Else
                 Return False
@@ -1753,7 +1753,7 @@ ExitFrom:
             strSQL &= " , StatusID "
             strSQL &= " , QtyCompleted "
             strSQL &= " FROM FML_BatchCard WHERE MasterBatchID = " & lMasterBatchID
-            strSQL &= " AND FML_BatchCard.StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+            strSQL &= " AND FML_BatchCard.StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
             Dim dstLines As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             ' Returns Nothing on a query error. An empty result still returns the dataset.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLines)
@@ -1782,7 +1782,7 @@ ExitFrom:
             End If
             strSQL = " SELECT ID FROM FML_BatchCard "
             strSQL &= " WHERE MasterBatchID = " & typMasterBatch.ID
-            strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+            strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
             dstLines = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstLines)
                 Case TrueFalseErrorType.Error
@@ -1845,7 +1845,7 @@ ExitFrom:
 
             '#4 Are any child Batch Cards in progress work on ?
             strSQL = "SELECT ID FROM FML_BatchCard WHERE MasterBatchID = " & lMasterBatchID
-            strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+            strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
             dstBatchCards = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBatchCards)
                 Case TrueFalseErrorType.Error
@@ -1963,7 +1963,7 @@ ExitFrom:
 
             '#4 Are any child Batch Cards in progress work on ?
             strSQL = "SELECT ID FROM FML_BatchCard WHERE MasterBatchID = " & lMasterBatchID
-            strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+            strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
             Dim dstBatchCards As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBatchCards)
                 Case TrueFalseErrorType.Error
@@ -2033,7 +2033,7 @@ ExitFrom:
 
             Dim dstBC As DataSet
             strSQL = "SELECT ID FROM FML_BatchCard WHERE MasterBatchID = " & lMasterBatchID
-            strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.Code)
+            strSQL &= " AND StatusID <> " & clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ReturnTypes.ID)
             dstBC = typConnection.dbcConnector.GetDataSet(strSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstBC)
                 Case TrueFalseErrorType.Error

@@ -15,12 +15,12 @@ Public Class clsProcedureLineTypeVar
         End Try
     End Sub
     ''' <summary>
-    ''' Returns the eField column (Code by default) of the row whose NumField1 equals eStatus.
+    ''' Returns the eField column (the ID by default, which a line's LineTypeID holds) of the row whose NumField1 equals eStatus.
     ''' Returns "" when no data loads or no row matches.
     ''' </summary>
     Public Shared Function GetValue(eStatus As eProcedureLineType,
                                     typConnection As clsConnectionVars,
-                                    Optional eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.Code) As String
+                                    Optional eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
         Dim sReturn As String = ""
         Try
             If _dtvView Is Nothing Then

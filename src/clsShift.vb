@@ -1240,10 +1240,10 @@ Public Class clsShift
                                 End If
                             End If
                         Else
-                            ' The ByRef flag set by RunsOnDayOfWeek picks the side. When it is
-                            ' False, the time must be at or after StartTime; when it is True, at
-                            ' or before EndTime.
-                            If (Not bDoesShiftStartDateHaveDayOfWeek_RunsOverMidnight) And (dtThisDate.TimeOfDay >= typShift.StartTime.TimeOfDay) Then
+                            ' On a day the shift starts (bSecondaryResult False), the time may be
+                            ' at or after StartTime; on a day it finishes (the ByRef flag set by
+                            ' RunsOnDayOfWeek), at or before EndTime. A day can be both.
+                            If (Not bSecondaryResult) And (dtThisDate.TimeOfDay >= typShift.StartTime.TimeOfDay) Then
 
                                 'Shift starts before dtThisDate
                                 If glAllMatchingShifts IsNot Nothing Then

@@ -23,13 +23,15 @@ Public Class ManufacturingTests
 
         Assert.Equal("NIGHT", typNight.Code)
         Assert.Equal(450, clsShift.GetShiftWorkMinutes(typNight, typConnection))
-        ' Wednesday 10:00 is the day shift; Monday 23:30, Wednesday 03:00 and Saturday 03:00 (after Friday night) the night shift.
+        ' Wednesday 10:00 is the day shift; Monday 23:30, Tuesday 22:00 (a day that also ends Monday's night), Wednesday 03:00 and Saturday 03:00 (after Friday night) the night shift.
         Assert.Equal(lDayID, clsShift.GetShiftFromDateTime(#1/6/2027 10:00:00 AM#, typConnection).ID)
         Assert.Equal(lNightID, clsShift.GetShiftFromDateTime(#1/4/2027 11:30:00 PM#, typConnection).ID)
+        Assert.Equal(lNightID, clsShift.GetShiftFromDateTime(#1/5/2027 10:00:00 PM#, typConnection).ID)
         Assert.Equal(lNightID, clsShift.GetShiftFromDateTime(#1/6/2027 3:00:00 AM#, typConnection).ID)
         Assert.Equal(lNightID, clsShift.GetShiftFromDateTime(#1/9/2027 3:00:00 AM#, typConnection).ID)
-        ' No shift runs on Sunday morning.
+        ' No shift runs on Sunday morning, nor on Saturday night.
         Assert.Equal(0L, clsShift.GetShiftFromDateTime(#1/10/2027 10:00:00 AM#, typConnection).ID)
+        Assert.Equal(0L, clsShift.GetShiftFromDateTime(#1/9/2027 11:00:00 PM#, typConnection).ID)
         Assert.True(clsShift.IsExist_Shift("DAY", lNightID, typConnection))
         Assert.False(clsShift.IsExist_Shift("DAY", lDayID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -119,6 +121,73 @@ Public Class ManufacturingTests
         Dim typLeg As cls_MFG_BOMProcess = arrProcesses.Single(Function(p) p.ProductID = lLeg)
         Assert.Equal(typFirst.Processes(0).ID, typLeg.ParentID)
         Assert.Equal(4D, typLeg.Quantity)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SavedProcedureIsIssuedWithItsLinesFinishedProductsAndHistory()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_StdComment] ([Code], [Description], [BlockText], [Active]) VALUES ('STIR', 'Stir well', 'Stir for ten minutes', 1)"))
+        Dim lCommentID As Long = typConnection.dbcConnector.Identity
+        ' A line's type is the ID of its PROCEDURE_LINE_TYPE parameter.
+        Dim lProductType As Long = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.Product, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim lStdCommentType As Long = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.STDComment, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim lFreeCommentType As Long = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.FreeComment, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim typProcedure As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2, .Notes = "Mix in the big tank"}
+        typProcedure.ProcedureLines = {New cls_FML_ProcedureLine With {.LineNumber = 1, .LineTypeID = lProductType, .ProductID = lResin, .Quantity = 60},
+                                       New cls_FML_ProcedureLine With {.LineNumber = 2, .LineTypeID = lStdCommentType, .CommentID = lCommentID},
+                                       New cls_FML_ProcedureLine With {.LineNumber = 3, .LineTypeID = lFreeCommentType, .Description = "Check the colour", .BlockText = "Against the standard card"}}
+        typProcedure.ProcedureFinProducts.Add(New cls_FML_ProcedureFinProduct With {.ProductID = lPaint, .UnitsPerHour = 100, .NumberOfPersons = 2})
+
+        Assert.True(clsProcedure.InsertFML_Procedure(typProcedure, typConnection))
+        Dim typRead As cls_FML_Procedure = clsProcedure.GetFML_Procedure(typProcedure.ID, typConnection, True)
+
+        ' The first procedure of a formula is issue 1 and its default.
+        Assert.Equal(1, typRead.IssueNo)
+        Assert.Equal(YesNoType.Yes, typRead.DefaultEntry)
+        ' Each line shows what its type points at: the product, the standard comment or its own text.
+        Dim arrLines() As cls_FML_ProcedureLine = clsProcedureLine.GetProcedureLinesStruct(typProcedure.ID, typConnection)
+        Assert.Equal({"RESIN", "STIR", ""}, arrLines.Select(Function(l) l._ReferenceCode).ToArray)
+        Assert.Equal({"RESIN", "Stir well", "Check the colour"}, arrLines.Select(Function(l) l._ReferenceDesc).ToArray)
+        Assert.Equal({"", "Stir for ten minutes", "Against the standard card"}, arrLines.Select(Function(l) l._DisplayBlockText).ToArray)
+        Assert.Equal(100.0, clsProcedureFinProduct.GetFML_ProcedureFinProduct(" WHERE [ProcedureID] = " & typProcedure.ID, typConnection).UnitsPerHour)
+        Assert.Equal(CInt(eHistoryAction.InsertedManual), clsProcedureHistory.GetFML_ProcedureHistory(" WHERE [ProcedureID] = " & typProcedure.ID, typConnection).Action)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RoutingOfABillOfMaterialsIsCopiedWithItsNewVersion()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = SeedProduct(typConnection, "TABLE")
+        Dim lLeg As Long = SeedProduct(typConnection, "LEG")
+        Dim typBOM As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True},
+                            New cls_MFG_BOMProcess With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lLeg, .Quantity = 4, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        Dim typRouting As New cls_MFG_RoutingDetail With {.BOMID = typBOM.ID, .BatchSize = 1, .BudgetHours = 3, .Notes = "Cut, then fix"}
+        typRouting.OperationLines = {New cls_MFG_RoutingOperation With {.OperationNo = 10, .OperationDesc = "Cut the legs", .ProductID = lLeg, .Quantity = 4, .SetupHours = 0.5, .FabricationHours = 1},
+                                     New cls_MFG_RoutingOperation With {.OperationNo = 20, .OperationDesc = "Fix the top", .FabricationHours = 1.5}}
+
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typRouting, typConnection))
+        Dim typRead As cls_MFG_RoutingDetail = clsRoutingDetail.GetMFG_RoutingDetail(typRouting.ID, typConnection)
+        Assert.Equal(1, typRead.IssueNo)
+        Assert.Equal({"Cut the legs", "Fix the top"}, typRead.OperationLines.Select(Function(o) o.OperationDesc).ToArray)
+        Assert.Equal(typRouting.ID, clsRoutingDetail.GetProductDefaultRoutingID(lTable, typConnection))
+
+        ' A new version of the BOM takes a copy of its routing.
+        Dim lNewBOMID As Long = New clsBOM().CopyBOM(typBOM.ID, True, False, False, typConnection)
+        Assert.NotEqual(0L, lNewBOMID)
+        Assert.NotEqual(typBOM.ID, lNewBOMID)
+        Assert.Equal(2, clsBOM.GetBOMHeader(lNewBOMID, typConnection).Version)
+        Dim lNewRoutingID As Long = clsRoutingDetail.GetProductDefaultRoutingID(lTable, typConnection)
+        Assert.NotEqual(typRouting.ID, lNewRoutingID)
+        Dim typCopy As cls_MFG_RoutingDetail = clsRoutingDetail.GetMFG_RoutingDetail(lNewRoutingID, typConnection)
+        Assert.Equal(lNewBOMID, typCopy.BOMID)
+        Assert.Equal({"Cut the legs", "Fix the top"}, typCopy.OperationLines.Select(Function(o) o.OperationDesc).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
