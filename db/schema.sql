@@ -5234,6 +5234,20 @@ CREATE TABLE [FML_QCIntervalRecordLine] (
     [t23] NVARCHAR(255) NULL
 )
 GO
+-- Batch card statuses (clsBatchCardStatusVar, BATCH_CARD_STATUS) and master batch statuses (MASTER_BATCH_STATUS): NumField1 holds eBatchCardStatus / eMasterBatchStatus.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BATCH_CARD_STATUS', 'ENTERED', 'Entered', 1),
+    ('BATCH_CARD_STATUS', 'COMPLETED', 'Completed', 2), ('BATCH_CARD_STATUS', 'INPROGRESS', 'In progress', 3),
+    ('BATCH_CARD_STATUS', 'FORECAST', 'Forecast', 4), ('BATCH_CARD_STATUS', 'UPDATED', 'Updated', 5),
+    ('BATCH_CARD_STATUS', 'PROPOSED', 'Proposed', 6), ('BATCH_CARD_STATUS', 'FORECASTPROP', 'Forecast proposed', 7),
+    ('BATCH_CARD_STATUS', 'SETUP', 'Setup', 8), ('BATCH_CARD_STATUS', 'CONFIRMED', 'Confirmed', 9),
+    ('BATCH_CARD_STATUS', 'CANCELLED', 'Cancelled', -1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MASTER_BATCH_STATUS', 'PROPFCST', 'Proposed forecast', 1),
+    ('MASTER_BATCH_STATUS', 'FORECAST', 'Forecast', 2), ('MASTER_BATCH_STATUS', 'SCHEDULED', 'Scheduled', 3),
+    ('MASTER_BATCH_STATUS', 'INPROGRESS', 'In progress', 4), ('MASTER_BATCH_STATUS', 'COMPLETED', 'Completed', 5),
+    ('MASTER_BATCH_STATUS', 'CANCELLED', 'Cancelled', 6), ('MASTER_BATCH_STATUS', 'CHILDWIP', 'Child work in progress', 7),
+    ('MASTER_BATCH_STATUS', 'ENTERED', 'Entered', 8)
+GO
 -- The kinds of procedure line (clsProcedureLineTypeVar): NumField1 holds eProcedureLineType.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PROCEDURE_LINE_TYPE', 'PROD', 'Product', 1),
     ('PROCEDURE_LINE_TYPE', 'STD', 'Standard comment', 2), ('PROCEDURE_LINE_TYPE', 'FREE', 'Free comment', 3)

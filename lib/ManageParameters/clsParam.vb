@@ -2,12 +2,13 @@
 Public Class clsParam
 
     ''' <summary>
-    ''' The first PARAM row (lowest ID) that the caller's WHERE clause (" WHERE Param = ... AND ...")
-    ''' selects; an empty cls_Param (ID 0) when none or on an error, which goes to the handler.
+    ''' The first PARAM row (lowest ID, or first in the clause's own ORDER BY) that the caller's WHERE
+    ''' clause (" WHERE Param = ... AND ...") selects; an empty cls_Param (ID 0) when none or on an
+    ''' error, which goes to the handler.
     ''' </summary>
     Public Shared Function GetParam(ByVal sWhereClause As String, ByVal chlHandler As CentralHandlerLibrary.Handler) As cls_Param
         Try
-            Dim tbl As DataTable = chlHandler.DatabaseObject.GetDataTable("SELECT * FROM [Param] " & sWhereClause & " ORDER BY [Param].[ID]")
+            Dim tbl As DataTable = chlHandler.DatabaseObject.GetDataTable("SELECT * FROM [Param] " & sWhereClause & If(sWhereClause.IndexOf("ORDER BY", StringComparison.OrdinalIgnoreCase) >= 0, "", " ORDER BY [Param].[ID]"))
             If tbl Is Nothing Then
                 Dim ex As Exception = chlHandler.DatabaseObject.GetErrorException()
                 Throw New ApplicationException("PARAM could not be read: " & If(ex Is Nothing, "no rows returned", ex.Message))

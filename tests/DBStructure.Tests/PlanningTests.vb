@@ -3,28 +3,14 @@ Imports DBConnector
 ''' <summary>Planning batch cards onto a work centre's shifts (clsBatchPlanning), on the stand-in database.</summary>
 Public Class PlanningTests
 
-    ''' <summary>Adds a Param row of the given group with NumField1 holding iValue; returns its ID.</summary>
-    Private Shared Function SeedParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iValue As Integer) As Long
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES (@Param, @Code, @Code, @Value, 1)",
-                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Value", iValue}}))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
     ''' <summary>
     ''' A weekday day shift of 8 working hours (8:00 to 16:30 less 30 minutes) on work centre MIX1,
     ''' formula 1's only work centre, and a batch card of decQuantity PAINT made at 100 an hour.
     ''' Returns the card's ID and sets the work centre's and shift's IDs.
     ''' </summary>
     Private Shared Function SeedCardOnWorkCentre(typConnection As clsConnectionVars, decQuantity As Decimal, ByRef lWorkCentreID As Long, ByRef lShiftID As Long) As Long
-        ' clsBatchCardStatusVar keeps the statuses it first reads for the whole run: the first three
-        ' are seeded in the order ProductionTests seeds them, so their IDs agree.
-        Dim lEnteredID As Long = SeedParam(typConnection, "BATCH_CARD_STATUS", "ENTERED", eBatchCardStatus.Entered)
-        SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECAST", eBatchCardStatus.Forecast)
-        SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECASTPROP", eBatchCardStatus.ForecastProposed)
-        SeedParam(typConnection, "BATCH_CARD_STATUS", "INPROGRESS", eBatchCardStatus.InProgress)
-        SeedParam(typConnection, "BATCH_CARD_STATUS", "COMPLETED", eBatchCardStatus.Completed)
-        SeedParam(typConnection, "BATCH_CARD_STATUS", "CANCELLED", eBatchCardStatus.Cancelled)
-        SeedParam(typConnection, "BATCH_CARD_STATUS", "UPDATED", eBatchCardStatus.Updated)
+        ' The schema holds the batch card statuses.
+        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
 
         Dim typShift As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 8:00:00 AM#, .EndTime = #1/1/1900 4:30:00 PM#, .BreakMinutes = 30, .Active = YesNoType.Yes,
             .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}

@@ -9,18 +9,10 @@ Public Class ProductionTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>Adds a Param row of the given group with NumField1 holding iValue; returns its ID.</summary>
-    Private Shared Function SeedParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iValue As Integer) As Long
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES (@Param, @Code, @Code, @Value, 1)",
-                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Value", iValue}}))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
-    ''' <summary>The batch card statuses (NumField1 holds eBatchCardStatus) and the BATCH_CARD numbering; returns the Entered status ID and sets lForecastID.</summary>
+    ''' <summary>The BATCH_CARD numbering; returns the Entered batch card status ID (the schema holds the statuses) and sets lForecastID.</summary>
     Private Shared Function SeedBatchCardSetup(typConnection As clsConnectionVars, Optional ByRef lForecastID As Long = 0) As Long
-        Dim lEnteredID As Long = SeedParam(typConnection, "BATCH_CARD_STATUS", "ENTERED", eBatchCardStatus.Entered)
-        lForecastID = SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECAST", eBatchCardStatus.Forecast)
-        SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECASTPROP", eBatchCardStatus.ForecastProposed)
+        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
+        lForecastID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'BATCH_CARD', 'Batch card', 'FML_BatchCard', 'BatchNumber', 'B', '', 4, 1)"))
         Return lEnteredID
     End Function
