@@ -5918,6 +5918,21 @@ CREATE TABLE [MFG_ProductionSchedule] (
 )
 GO
 
+-- Stored statement grdStockPutawayBatchBin (clsPutAwayBatchBin.GetPutAwayBatchBins): the batches and bins of a put-away
+-- (%PutAwayID%), every column Populate_WMS_PutAwayBatchBin reads, with the product and bin the grid shows (%LangID%).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdStockPutawayBatchBin',
+    'SELECT PBB.[ID], PBB.[PutAwayID], PBB.[PrincipalID], PBB.[ProductID], Product.[Code] AS [ProductCode],
+        CASE WHEN Product_ML.[ID] IS NULL THEN Product.[LongDescription] ELSE Product_ML.[LongDescription] END AS [ProductDescription],
+        PBB.[SerialBatch], PBB.[GradeID], PBB.[UseByDate], PBB.[MfgDate], PBB.[StockQty], PBB.[PickedQty],
+        PBB.[BinLocationID], BIN.[Code] AS [BinLocationCode], PBB.[UOMID], PBB.[PackageID], PBB.[MixName], PBB.[IssueNo]
+    FROM [WMS_PutAwayBatchBin] PBB
+    LEFT JOIN [Product] ON Product.[ID] = PBB.[ProductID]
+    LEFT JOIN [Product_ML] ON (Product_ML.[ProductID] = Product.[ID] AND Product_ML.[LanguageID] = %LangID%)
+    LEFT JOIN [WMS_BinLocation] BIN ON BIN.[ID] = PBB.[BinLocationID]
+    WHERE PBB.[PutAwayID] = %PutAwayID%',
+    'PBB.[ID]', 0, 0, 0, 0, 0, 'The batches and bins of one put-away', 'Put-away batches')
+GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====

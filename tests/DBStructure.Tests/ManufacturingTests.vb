@@ -191,4 +191,29 @@ Public Class ManufacturingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub UpdatedWorkCentreKeepsItsNewBinRanges()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        typCentre.Description = "Mixing hall"
+        ' The bins A01 to A09 of warehouse MAIN feed the work centre.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code]) VALUES ('MAIN')"))
+        Dim lWarehouseID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', @WarehouseID)", New Hashtable From {{"@WarehouseID", lWarehouseID}}))
+        Dim lFromID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A09', @WarehouseID)", New Hashtable From {{"@WarehouseID", lWarehouseID}}))
+        Dim lToID As Long = typConnection.dbcConnector.Identity
+        typCentre.BinLocations.Add(New cls_MFG_WorkCentreBins With {.WarehouseID = lWarehouseID, .Ranking = 1, .BinLocationFromID = lFromID, .BinLocationToID = lToID})
+
+        Assert.True(clsWorkCentre.UpdateMFG_WorkCentre(typCentre, typConnection))
+
+        Assert.Equal("Mixing hall", clsWorkCentre.GetMFG_WorkCentre(typCentre.ID, typConnection).Description)
+        Dim typBins As cls_MFG_WorkCentreBins = clsWorkCentreBins.GetMFG_WorkCentreBins(" WHERE [WorkCentreID] = " & typCentre.ID, typConnection)
+        Assert.Equal(lToID, typBins.BinLocationToID)
+        Assert.Equal("A01", typBins._BinLocationFromCode)
+        Assert.Equal("MAIN", typBins._WarehouseCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -116,4 +116,25 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SavedJobIsReadBackWithItsScrapCompletionAndVarianceLists()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", eMFGJobStatus.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+
+        Dim typRead As cls_MFG_Job = clsJob.GetMFG_Job(typJob.ID, True)
+
+        Assert.Equal("JOB-1", typRead.JobNumber)
+        Assert.Equal(#3/5/2027#, typRead.ScheduledFinishDate)
+        ' The job's scrap, completion and variance lines (each naming its employee) read empty.
+        Assert.Equal(0, New clsMFGJobScrap(typConnection).GetMFG_JobScrapLines(typJob.ID).Tables(0).Rows.Count)
+        Assert.Equal(0, New clsMFGJobCompleteLine(typConnection).GetMFG_JobCompleteLines(typJob.ID).Tables(0).Rows.Count)
+        Assert.Equal(0, New clsMFGJobVariance(typConnection).GetMFG_JobVariances(typJob.ID).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

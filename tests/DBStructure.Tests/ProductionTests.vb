@@ -68,4 +68,27 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PutAwayBatchesAreListedWithTheirProductAndBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', 3)"))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+        For Each sBatch As String In {"B0001", "B0002"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_PutAwayBatchBin] ([PutAwayID], [ProductID], [SerialBatch], [StockQty], [BinLocationID]) VALUES (5, @ProductID, @Batch, 40, @BinID)",
+                                                           New Hashtable From {{"@ProductID", lPaint}, {"@Batch", sBatch}, {"@BinID", lBinID}}))
+        Next
+
+        Dim dtvBatches As DataView = clsPutAwayBatchBin.GetPutAwayBatchBins(5, typConnection)
+
+        Assert.Equal(2, dtvBatches.Count)
+        Assert.Equal("PAINT", dtvBatches(0)("ProductCode").ToString)
+        Assert.Equal("A01", dtvBatches(1)("BinLocationCode").ToString)
+        Dim typBatch As cls_WMS_PutAwayBatchBin = clsPutAwayBatchBin.Populate_WMS_PutAwayBatchBin(dtvBatches, typConnection, 1)
+        Assert.Equal("B0002", typBatch.SerialBatch)
+        Assert.Equal(40.0, typBatch.StockQty)
+        Assert.Equal(0, clsPutAwayBatchBin.GetPutAwayBatchBins(6, typConnection).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
