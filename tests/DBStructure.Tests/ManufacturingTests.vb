@@ -216,4 +216,27 @@ Public Class ManufacturingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ContainerIsSavedWithItsPartsAndListedForAFormula()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDrum As Long = SeedProduct(typConnection, "DRUM20")
+        Dim lLid As Long = SeedProduct(typConnection, "LID")
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+        Dim typContainer As New cls_FML_Container With {.Code = "D20", .Description = "20 litre drum", .Capacity = 20, .Type = "Drum", .ProductID = lDrum, .Active = 1}
+        typContainer.ContainerLines = {New cls_FML_ContainerLine With {.ProductID = lLid, .Quantity = 1}}
+
+        Assert.True(clsContainer.InsertFML_Container(typContainer, typConnection))
+        Assert.True(clsFormulaContainer.InsertFML_FormulaContainer(New cls_FML_FormulaContainer With {.FormulaID = typFormula.ID, .ContainerID = typContainer.ID}, typConnection))
+
+        Dim typRead As cls_FML_Container = clsContainer.GetFML_Container(typContainer.ID, typConnection, True)
+        Assert.Equal(20D, typRead.Capacity)
+        Assert.Equal(1, typRead.ContainerLines.Length)
+        Assert.Equal(lLid, typRead.ContainerLines(0).ProductID)
+        Assert.True(clsContainer.IsExist_FML_ContainerCode("D20", 0, typConnection))
+        Dim dtContainers As DataTable = clsFormulaContainer.GetFormulaContainers(typFormula.ID, typConnection).Tables(0)
+        Assert.Equal(1, dtContainers.Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -225,4 +225,29 @@ Public Class QATests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub IntervalRecordKeepsEachLinesReadingsAndIsLogged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QC_INTERVAL", eUserUpdateReferenceType.FML_QC_IntervalHeader)
+        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QC_INTERVAL_LINE", eUserUpdateReferenceType.FML_QC_IntervalLine)
+        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_TYPE", "CREATED", eUserUpdateType.Created)
+        Dim typTemperature As cls_QA_Question = SaveQuestion(typConnection, "TEMP")
+        Dim typRecord As New cls_FML_QCIntervalRecord With {.WorkCentreID = 4, .ShiftID = 2, .BatchCardID = 9, .QuestionSetID = 3, .AnswerDate = #3/2/2027#,
+                                                           .IntervalStartTime = #3/2/2027 6:00:00 AM#, .IntervalMinutes = 30, .NumberOfIntervals = 16}
+
+        Assert.True(clsQCIntervalRecord.InsertFML_QCIntervalRecord(typRecord, typConnection))
+        Dim typLine As New cls_FML_QCIntervalRecordLine With {.FML_QCIntervalRecordID = typRecord.ID, .QuestionID = typTemperature.ID, .QuestionSetLineNo = 1, .Question = typTemperature.Question}
+        For iInterval As Integer = 0 To cls_FML_QCIntervalRecordLine.kiNumberIntervalColumns - 1
+            typLine.atypInterval(iInterval) = New cls_FML_QCIntervalRecordLine.clsQCReading With {.Text = If(iInterval < 2, CStr(20 + iInterval), "")}
+        Next
+        Assert.True(clsQCIntervalRecordLine.InsertFML_QCIntervalRecordLine(typLine, typConnection))
+
+        Assert.Equal(30, clsQCIntervalRecord.GetFML_QCIntervalRecord(typRecord.ID, typConnection).IntervalMinutes)
+        Dim typRead As cls_FML_QCIntervalRecordLine = clsQCIntervalRecordLine.GetFML_QCIntervalRecordLine(typLine.ID, typConnection)
+        Assert.Equal({"20", "21", ""}, {typRead.atypInterval(0).Text, typRead.atypInterval(1).Text, typRead.atypInterval(2).Text})
+        Assert.Equal("TEMP?", typRead.Question)
+        Assert.Equal(2L, CLng(typConnection.dbcConnector.GetDataSet("SELECT COUNT(*) FROM [UserUpdateLog]").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
