@@ -137,4 +137,22 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub JobProductColourIsKeptOncePerJobObjectAndColour()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typColour As New cls_MFG_JobProductColour With {.JobID = 5, .ProductColourObjectID = 11, .ProductColourID = 21, .IsAllMaterials = 1}
+
+        Assert.True(clsMFGJobProductColour.InsertMFG_JobProductColour(typConnection, typColour))
+        ' The same object and colour again for the job is refused.
+        Assert.False(clsMFGJobProductColour.InsertMFG_JobProductColour(typConnection, New cls_MFG_JobProductColour With {.JobID = 5, .ProductColourObjectID = 11, .ProductColourID = 21}))
+
+        Assert.True(clsMFGJobProductColour.ifExistsMFG_JobProductColour(typColour, typConnection))
+        Dim lstColours As List(Of clsJobProductSubstitution) = clsMFGJobProductColour.GetMFG_JobSummaryColour_list(5, False, typConnection)
+        Assert.Equal(1, lstColours.Count)
+        Assert.Equal(11L, lstColours(0).ProductColourObjectID)
+        Assert.Equal(21L, lstColours(0).ChangeToProductColourID)
+        Assert.Equal(0, clsMFGJobProductColour.GetMFG_JobSummaryColour_list(6, False, typConnection).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -91,4 +91,24 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub UsedQuantityFillsTheLoadSequenceInOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Two loads of 50 picked for the parts-used line 7.
+        For iSequence As Integer = 1 To 2
+            Assert.True(clsBatchCardLoadSeq.InsertFML_BatchCardLoadSeq(New cls_FML_BatchCardLoadSeq With {.BatchCardPartsUsedID = 7, .Sequence = iSequence, .SeqPickedQty = 50, .Quantity = 50}, typConnection))
+        Next
+
+        Assert.True(clsBatchCardLoadSeq.SavePartsUsedIntoSequence(New cls_FML_BatchCardPartsUsed With {.ID = 7, .UsedQty = 70}, typConnection))
+
+        ' The first load is used up, the second gives 20 and keeps 30.
+        Dim typFirst As cls_FML_BatchCardLoadSeq = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(" WHERE [BatchCardPartsUsedID] = 7 AND [Sequence] = 1", typConnection)
+        Dim typSecond As cls_FML_BatchCardLoadSeq = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(" WHERE [BatchCardPartsUsedID] = 7 AND [Sequence] = 2", typConnection)
+        Assert.Equal({50D, 0D}, {typFirst.SeqUsedQty, typFirst.Quantity})
+        Assert.Equal(YesNoType.Yes, typFirst.ThisLoadComplete)
+        Assert.Equal({20D, 30D}, {typSecond.SeqUsedQty, typSecond.Quantity})
+        Assert.Equal(YesNoType.No, typSecond.ThisLoadComplete)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
