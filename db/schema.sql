@@ -5918,6 +5918,21 @@ CREATE TABLE [MFG_ProductionSchedule] (
 )
 GO
 
+-- shared with warehouse: package numbers (pre-printed or generated labels for packages and pallets); a batch card
+-- completion names its package number (clsBatchCardCompletion).
+CREATE TABLE [WMS_PackageNumber] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PackageNumber] NVARCHAR(255) NULL,
+    [BarCode] NVARCHAR(255) NULL,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PrefixID] INT NOT NULL DEFAULT 0,
+    [ReservedUserID] INT NOT NULL DEFAULT 0
+)
+GO
 -- A customer's own costs of a product from EffectiveDate on (lib/Pricing's cls_CustomerProductCost; customer cost updates, clsMFG_CostUpdate).
 CREATE TABLE [CustomerProductCost] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

@@ -111,4 +111,32 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BatchCardListsItsProcedureLinesByTypeAndItsCompletions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_StdComment] ([Code], [Description], [BlockText], [Active]) VALUES ('STIR', 'Stir well', 'Stir for ten minutes', 1)"))
+        Dim lCommentID As Long = typConnection.dbcConnector.Identity
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {New cls_FML_BatchCardProcLine With {.LineNumber = 1, .LineTypeID = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.Product, typConnection)), .ProductID = lResin, .Quantity = 120},
+                                  New cls_FML_BatchCardProcLine With {.LineNumber = 2, .LineTypeID = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.STDComment, typConnection)), .CommentID = lCommentID}}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WarehouseID], [ActualQty], [CompletionDate], [SerialBatch]) VALUES (@CardID, @ProductID, 3, 180, '2027-01-06T15:00:00', 'B0001')",
+                                                       New Hashtable From {{"@CardID", typCard.ID}, {"@ProductID", lPaint}}))
+
+        Dim dtvLines As DataView = clsBatchCardProcLine.GetBatchCardLines(typCard.ID, typConnection)
+        Dim dtCompletions As DataTable = clsBatchCardCompletion.GetBatchCardCompletions(typCard.ID, typConnection).Tables(0)
+
+        ' Each line shows what its type points at: the product, or the standard comment and its text.
+        dtvLines.Sort = "LineNumber"
+        Assert.Equal({"RESIN", "STIR"}, dtvLines.Cast(Of DataRowView).Select(Function(r) r("ReferenceCode").ToString).ToArray)
+        Assert.Equal("Stir for ten minutes", dtvLines(1)("DisplayBlockText").ToString)
+        Assert.Equal(1, dtCompletions.Rows.Count)
+        Assert.Equal("B0001", dtCompletions.Rows(0)("SerialBatch").ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
