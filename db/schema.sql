@@ -3824,7 +3824,7 @@ CREATE TABLE [FML_BatchCardCompletion] (
     [BatchCardID] INT NULL, [ProductID] INT NULL, [WarehouseID] INT NULL, [EstimatedQty] DECIMAL(18,4) NULL, [ActualQty] DECIMAL(18,4) NULL,
     [CompletionDate] DATETIME NULL, [GradeID] INT NULL, [IsReversed] INT NULL, [PackageDetailImportID] INT NULL, [PackageNumberID] INT NULL,
     [ProductCost] DECIMAL(18,4) NULL, [ReverseCompletionID] INT NULL, [SerialBatch] NVARCHAR(50) NULL, [ShiftID] INT NULL, [UOMID] INT NULL,
-    [UseByDate] DATETIME NULL, [WorkCentreID] INT NULL
+    [UseByDate] DATETIME NULL, [WorkCentreID] INT NULL, [MfgDate] DATETIME NULL
 )
 GO
 
@@ -4640,7 +4640,24 @@ GO
 
 CREATE TABLE [FML_MasterBatch] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [BatchNumber] NVARCHAR(20) NULL, [Notes] NVARCHAR(MAX) NULL
+    [BatchNumber] NVARCHAR(20) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [FMWorkCentreID] INT NOT NULL DEFAULT 0,
+    [ScheduleStartDate] DATETIME NULL,
+    [ScheduleDueDate] DATETIME NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ProcedureID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [TopMostMasterBatchID] INT NOT NULL DEFAULT 0,
+    [DoNotSchedule] INT NOT NULL DEFAULT 0
 )
 GO
 -- The GL chart: a [FMS_GL_Account] joins an account ([FMS_Account], names by language in [FMS_Account_ML]);
@@ -4971,7 +4988,8 @@ CREATE TABLE [MFG_JobCompleteLine] (
     [UserID] INT NOT NULL DEFAULT 0,
     [EmployeeID] INT NOT NULL DEFAULT 0,
     [EnteredDate] DATETIME NULL,
-    [JobID] INT NOT NULL DEFAULT 0
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [MFG_JobPartsUsed] (
@@ -7212,6 +7230,1228 @@ CREATE TABLE [GM_StockTransactionRequest] (
 GO
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)
+-- shared with services: who created, saved or verified a record (clsUserUpdateLog); ReferenceTypeID names the kind of record, UserUpdateTypeID holds eUserUpdateType.
+CREATE TABLE [UserUpdateLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceSubID] INT NOT NULL DEFAULT 0,
+    [UserUpdateTypeID] INT NOT NULL DEFAULT 0,
+    [UpdateDate] DATETIME NULL,
+    [UpdateUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Employees (clsEmployee) and their names by language; time cards and shift notes point at them.
+CREATE TABLE [Employee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeTypeID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [IsCounterStaff] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [PricingDebtorID] INT NOT NULL DEFAULT 0,
+    [CardNumber] NVARCHAR(255) NULL,
+    [MaxDiscount] FLOAT NOT NULL DEFAULT 0,
+    [DefaultWarehouseID] INT NOT NULL DEFAULT 0,
+    [DefaultDepotID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Employee_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL
+)
+GO
+-- QA questions with their multiple-choice options, and the question sets that list them (clsQA_Question, clsQA_QuestionSet).
+CREATE TABLE [QA_Question] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Question] NVARCHAR(255) NULL,
+    [AnswerType] INT NOT NULL DEFAULT 0,
+    [ExpectedAnswerFrom] FLOAT NOT NULL DEFAULT 0,
+    [ExpectedAnswerTo] FLOAT NOT NULL DEFAULT 0,
+    [AnswerRequiredFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectPrompt] NVARCHAR(255) NULL,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [SpawnCorrectQuestionID] INT NOT NULL DEFAULT 0,
+    [SpawnIncorrectQuestionID] INT NOT NULL DEFAULT 0,
+    [DataFieldLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionMultipleChoice] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0,
+    [OptionText] NVARCHAR(255) NULL,
+    [CorrectFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectPrompt] NVARCHAR(255) NULL,
+    [SelectedQuestionID] INT NOT NULL DEFAULT 0,
+    [UnSelectedQuestionID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionSet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ExternalReference] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [IsDefaultForType] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionSetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0
+)
+GO
+-- QA answers (pre-trip checks through QA) and their lines, one per question.
+CREATE TABLE [QA_Answer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [AnswerTime] DATETIME NULL,
+    [SignatureImage] VARBINARY(MAX) NULL
+)
+GO
+CREATE TABLE [QA_AnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [AnswerValue] INT NOT NULL DEFAULT 0,
+    [PreTripAnswerID] INT NOT NULL DEFAULT 0,
+    [GPSAnswerValue] INT NOT NULL DEFAULT 0,
+    [ManualEditFlag] INT NOT NULL DEFAULT 0
+)
+GO
+-- QA master properties, the property sets that group them, and the values recorded for a product batch.
+CREATE TABLE [QA_MasterProperties] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Property] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [CategoryPID] INT NOT NULL DEFAULT 0,
+    [SectionText] NVARCHAR(255) NULL,
+    [SectionPID] INT NOT NULL DEFAULT 0,
+    [CategoryText] NVARCHAR(255) NULL,
+    [ValueTypePID] INT NOT NULL DEFAULT 0,
+    [ValueRequiredFlag] INT NOT NULL DEFAULT 0,
+    [ExampleTextValue] NVARCHAR(255) NULL,
+    [DisplayOrder] FLOAT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [UnitTypeID] INT NOT NULL DEFAULT 0,
+    [ShortDesc] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [QA_PropertySet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertySetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PropertySetID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertyValue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(255) NULL,
+    [MfgDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertyValueLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PropertyValueID] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [ValueText] NVARCHAR(255) NULL,
+    [ValueNumber] FLOAT NOT NULL DEFAULT 0,
+    [ValueNotes] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [QA_ProductLabTest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [LabTestID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Production QA: answers to a question set for a batch card, work centre or equipment, positive release, QC interval readings (t0..t23).
+CREATE TABLE [FML_QAAnswer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [AnswerDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EquipmentID] INT NOT NULL DEFAULT 0,
+    [PositiveReleaseHeaderID] INT NOT NULL DEFAULT 0,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [AnswerIndex] INT NOT NULL DEFAULT 0,
+    [AllAnswersAcceptable] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [SupervisorSignID] INT NOT NULL DEFAULT 0,
+    [SupervisorSignDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_QAAnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_QAAnswerID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineID] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [Question] NVARCHAR(255) NULL,
+    [AnswerType] INT NOT NULL DEFAULT 0,
+    [AnswerText] NVARCHAR(MAX) NULL,
+    [AnswerNumber] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [QuestionSetLineNo] INT NOT NULL DEFAULT 0,
+    [SpawnedFromQuestionID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_PositiveReleaseHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [MfgDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderNo] NVARCHAR(255) NULL,
+    [Printed] INT NOT NULL DEFAULT 0,
+    [Released] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_QCIntervalRecord] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [AnswerDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [AnswerIndex] INT NOT NULL DEFAULT 0,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [IntervalStartTime] DATETIME NULL,
+    [IntervalMinutes] INT NOT NULL DEFAULT 0,
+    [NumberOfIntervals] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [SupervisorSignID] INT NOT NULL DEFAULT 0,
+    [SupervisorSignDate] DATETIME NULL,
+    [FinishedProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_QCIntervalRecordLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_QCIntervalRecordID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [Question] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [t0] NVARCHAR(255) NULL,
+    [t1] NVARCHAR(255) NULL,
+    [t2] NVARCHAR(255) NULL,
+    [t3] NVARCHAR(255) NULL,
+    [t4] NVARCHAR(255) NULL,
+    [t5] NVARCHAR(255) NULL,
+    [t6] NVARCHAR(255) NULL,
+    [t7] NVARCHAR(255) NULL,
+    [t8] NVARCHAR(255) NULL,
+    [t9] NVARCHAR(255) NULL,
+    [t10] NVARCHAR(255) NULL,
+    [t11] NVARCHAR(255) NULL,
+    [t12] NVARCHAR(255) NULL,
+    [t13] NVARCHAR(255) NULL,
+    [t14] NVARCHAR(255) NULL,
+    [t15] NVARCHAR(255) NULL,
+    [t16] NVARCHAR(255) NULL,
+    [t17] NVARCHAR(255) NULL,
+    [t18] NVARCHAR(255) NULL,
+    [t19] NVARCHAR(255) NULL,
+    [t20] NVARCHAR(255) NULL,
+    [t21] NVARCHAR(255) NULL,
+    [t22] NVARCHAR(255) NULL,
+    [t23] NVARCHAR(255) NULL
+)
+GO
+-- Batch card statuses (clsBatchCardStatusVar, BATCH_CARD_STATUS) and master batch statuses (MASTER_BATCH_STATUS): NumField1 holds eBatchCardStatus / eMasterBatchStatus.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BATCH_CARD_STATUS', 'ENTERED', 'Entered', 1),
+    ('BATCH_CARD_STATUS', 'COMPLETED', 'Completed', 2), ('BATCH_CARD_STATUS', 'INPROGRESS', 'In progress', 3),
+    ('BATCH_CARD_STATUS', 'FORECAST', 'Forecast', 4), ('BATCH_CARD_STATUS', 'UPDATED', 'Updated', 5),
+    ('BATCH_CARD_STATUS', 'PROPOSED', 'Proposed', 6), ('BATCH_CARD_STATUS', 'FORECASTPROP', 'Forecast proposed', 7),
+    ('BATCH_CARD_STATUS', 'SETUP', 'Setup', 8), ('BATCH_CARD_STATUS', 'CONFIRMED', 'Confirmed', 9),
+    ('BATCH_CARD_STATUS', 'CANCELLED', 'Cancelled', -1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MASTER_BATCH_STATUS', 'PROPFCST', 'Proposed forecast', 1),
+    ('MASTER_BATCH_STATUS', 'FORECAST', 'Forecast', 2), ('MASTER_BATCH_STATUS', 'SCHEDULED', 'Scheduled', 3),
+    ('MASTER_BATCH_STATUS', 'INPROGRESS', 'In progress', 4), ('MASTER_BATCH_STATUS', 'COMPLETED', 'Completed', 5),
+    ('MASTER_BATCH_STATUS', 'CANCELLED', 'Cancelled', 6), ('MASTER_BATCH_STATUS', 'CHILDWIP', 'Child work in progress', 7),
+    ('MASTER_BATCH_STATUS', 'ENTERED', 'Entered', 8)
+GO
+-- The kinds of procedure line (clsProcedureLineTypeVar): NumField1 holds eProcedureLineType.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PROCEDURE_LINE_TYPE', 'PROD', 'Product', 1),
+    ('PROCEDURE_LINE_TYPE', 'STD', 'Standard comment', 2), ('PROCEDURE_LINE_TYPE', 'FREE', 'Free comment', 3)
+GO
+-- Procedures (clsProcedure): the header per formula and issue, its lines, history, and the standard comments lines may show.
+CREATE TABLE [FML_Procedure] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DefaultEntry] INT NOT NULL DEFAULT 0,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [IssueNo] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [FGWarehouseID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Hours] FLOAT NOT NULL DEFAULT 0,
+    [OverheadHours] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_ProcedureLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] INT NOT NULL DEFAULT 0,
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [CommentID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [ProcedureID] INT NOT NULL DEFAULT 0,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [FML_ProcedureHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LogWhen] DATETIME NULL,
+    [Action] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ProcedureID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_StdComment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [FML_StdComment_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StdCommentID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+-- Containers a formula may be filled into.
+CREATE TABLE [FML_Container] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Capacity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Type] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [KiloCapacityFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_ContainerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_FormulaContainer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Batch card parts: finished products, completion parts, load sequences, over-completion log, packages, staff and the plan header.
+CREATE TABLE [FML_BatchCardProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickedQty] FLOAT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EstimatedQty] FLOAT NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [SOHEstimatedQty] FLOAT NOT NULL DEFAULT 0,
+    [SOHCompletedQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardCompletePart] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [BatchCompletionID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [MixName] NVARCHAR(255) NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [IssueNo] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardLoadSeq] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SeqPickedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [ReadyToLoad] INT NOT NULL DEFAULT 0,
+    [SplitOriginalID] INT NOT NULL DEFAULT 0,
+    [SeqUsedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DoNotLoad] INT NOT NULL DEFAULT 0,
+    [Sequence] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL,
+    [EndTime] DATETIME NULL,
+    [BatchHasBeenSplit] INT NOT NULL DEFAULT 0,
+    [ThisLoadComplete] INT NOT NULL DEFAULT 0,
+    [LoadFullyUsed] INT NOT NULL DEFAULT 0,
+    [UsedForOutputQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OutputQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OutputUOMID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardOverCompLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [DateLogged] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [TotalCompletionQty] FLOAT NOT NULL DEFAULT 0,
+    [TotalIssued] FLOAT NOT NULL DEFAULT 0,
+    [CompletionQty] FLOAT NOT NULL DEFAULT 0,
+    [RequiredQty] FLOAT NOT NULL DEFAULT 0,
+    [AvailableQty] FLOAT NOT NULL DEFAULT 0,
+    [BatchOverCompPerc] FLOAT NOT NULL DEFAULT 0,
+    [OverallPercOver] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PackageNumberID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardStaff] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_BatchCardStaffEmployee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardStaffID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPlanHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TopMostMasterBatchID] INT NOT NULL DEFAULT 0,
+    [MasterBatchID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [UsingStartDate] DATETIME NULL,
+    [UsingDueDate] DATETIME NULL,
+    [UsingStartASAP] INT NOT NULL DEFAULT 0,
+    [UsingHaveReadyBy] INT NOT NULL DEFAULT 0,
+    [DateScheduleRun] DATETIME NULL,
+    [ScheduledByUserID] INT NOT NULL DEFAULT 0,
+    [DateScheduleUpdated] DATETIME NULL,
+    [UpdatedByUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Batch pick jobs: lines, the batches and bins picked, and the finished products.
+CREATE TABLE [FML_BatchPickJobLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [MixName] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [IsPackaging] INT NOT NULL DEFAULT 0,
+    [IsPrePack] INT NOT NULL DEFAULT 0,
+    [NeededQty] FLOAT NOT NULL DEFAULT 0,
+    [NeededSOHQty] FLOAT NOT NULL DEFAULT 0,
+    [PendingQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPickJobBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [PendingQty] FLOAT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [MfgDate] DATETIME NULL,
+    [BatchPickJobLineID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPickJobFinProd] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [PickQty] FLOAT NOT NULL DEFAULT 0,
+    [SOHPickQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Equipment with its properties, downtime, shift notes and the touch screen logs.
+CREATE TABLE [FML_Equipment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Model] NVARCHAR(255) NULL,
+    [Serial] NVARCHAR(255) NULL,
+    [PartNumber] NVARCHAR(255) NULL,
+    [Manufacturer] NVARCHAR(255) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [PurchaseDate] DATETIME NULL,
+    [EquipImage] VARBINARY(MAX) NULL,
+    [GeneralPropSetID] INT NOT NULL DEFAULT 0,
+    [TestingQuSetID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_EquipProperty] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EquipmentID] INT NOT NULL DEFAULT 0,
+    [PropertySetID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [UpdatedDate] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_EquipPropertyLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EquipPropertyID] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [ValueText] NVARCHAR(255) NULL,
+    [ValueNumber] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_Downtime] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ShiftStartTime] DATETIME NULL,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL,
+    [EndTime] DATETIME NULL,
+    [Reason] NVARCHAR(255) NULL,
+    [DurationMinutes] INT NOT NULL DEFAULT 0,
+    [ReasonCodePID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [FML_QAAnswerID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_Notes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [ShiftStartDate] DATETIME NULL,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [NoteType] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [FML_TSBatchLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [CurrentUserID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_TSTimeCardUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL,
+    [TimeCardsUpdatedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_TSTimeCardUpdateDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_TSTimeCardUpdateID] INT NOT NULL DEFAULT 0,
+    [MFG_TimeCardID] INT NOT NULL DEFAULT 0,
+    [HoursAdded] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Routing (clsRoutingDetail): the routing of a BOM, its operations and their standard comments.
+CREATE TABLE [MFG_RoutingDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [DefaultEntry] INT NOT NULL DEFAULT 0,
+    [IssueNo] INT NOT NULL DEFAULT 0,
+    [BatchSize] FLOAT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [FGWarehouseID] INT NOT NULL DEFAULT 0,
+    [BudgetHours] FLOAT NOT NULL DEFAULT 0,
+    [BudgetAmount] FLOAT NOT NULL DEFAULT 0,
+    [DebitMaterial] INT NOT NULL DEFAULT 0,
+    [CreditFinishedGoods] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_RoutingOperation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SetupHours] FLOAT NOT NULL DEFAULT 0,
+    [FabricationHours] FLOAT NOT NULL DEFAULT 0,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL,
+    [OperationNo] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [OperationDesc] NVARCHAR(255) NULL,
+    [RoutingDetailID] INT NOT NULL DEFAULT 0,
+    [BOMNodeID] INT NOT NULL DEFAULT 0,
+    [ProcessUnitCost] FLOAT NOT NULL DEFAULT 0,
+    [ProcessTotalCost] FLOAT NOT NULL DEFAULT 0,
+    [DrawingReference] NVARCHAR(255) NULL,
+    [UnitLength] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitWidth] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OperationTypeID] INT NOT NULL DEFAULT 0,
+    [CommentID] INT NOT NULL DEFAULT 0,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [MoveTo] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [MFG_StdComment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [MFG_StdComment_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StdCommentID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+-- MFG pick jobs: the header, lines and the batches and bins picked.
+CREATE TABLE [MFG_PickJob] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickNumber] NVARCHAR(255) NULL,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PickDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [PickQty] FLOAT NOT NULL DEFAULT 0,
+    [OutstandingFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_PickJobLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickJobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_PickJobBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickJobID] INT NOT NULL DEFAULT 0,
+    [PickJobLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Time cards by employee, job or batch card, and their start/finish details.
+CREATE TABLE [MFG_TimeCard] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UpdatedFlag] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [TimeCardDate] DATETIME NULL,
+    [NormalHours] FLOAT NOT NULL DEFAULT 0,
+    [TimeHalfHours] FLOAT NOT NULL DEFAULT 0,
+    [DoubleHours] FLOAT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [WorkedFullShiftFlag] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_TimeCardDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TimeCardID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [TimeCardDetailTypePID] INT NOT NULL DEFAULT 0,
+    [TimeCardUpdatedFlag] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL
+)
+GO
+-- Cost updates (clsMFG_CostUpdate): the run and its recommended costs per product.
+CREATE TABLE [MFG_CostUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FolioNo] NVARCHAR(255) NULL,
+    [UpdateNo] NVARCHAR(255) NULL,
+    [CostDate] DATETIME NULL,
+    [ReportGroupID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [UpdatedSinceDate] DATETIME NULL,
+    [ManufactSinceFlag] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DefaultMethod] INT NOT NULL DEFAULT 0,
+    [ShowTheoryCols] INT NOT NULL DEFAULT 0,
+    [ShowLastActualCols] INT NOT NULL DEFAULT 0,
+    [ShowAverageCols] INT NOT NULL DEFAULT 0,
+    [ShowVarianceCols] INT NOT NULL DEFAULT 0,
+    [ShowMaterial] INT NOT NULL DEFAULT 0,
+    [ShowLabour] INT NOT NULL DEFAULT 0,
+    [ShowOverhead] INT NOT NULL DEFAULT 0,
+    [ShowExternal] INT NOT NULL DEFAULT 0,
+    [ShowPackaging] INT NOT NULL DEFAULT 0,
+    [ShowTotal] INT NOT NULL DEFAULT 0,
+    [FormulaFlag] INT NOT NULL DEFAULT 0,
+    [CustomerCostFlag] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [CustomerStockOnly] INT NOT NULL DEFAULT 0,
+    [AddPercToMaterialCost] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_CostUpdateLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [CostUpdateID] INT NOT NULL DEFAULT 0,
+    [UpdateFlag] INT NOT NULL DEFAULT 0,
+    [ManualFlag] INT NOT NULL DEFAULT 0,
+    [RecommMaterialCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommLabourCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommOverheadCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommExternalCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommPackagingCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommTotalCost] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Work centre bin ranges, chassis, floor plans and job product colours.
+CREATE TABLE [MFG_WorkCentreBins] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Ranking] INT NOT NULL DEFAULT 0,
+    [BinLocationFromID] INT NOT NULL DEFAULT 0,
+    [BinLocationToID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_Chassis] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [PlyColourID] INT NOT NULL DEFAULT 0,
+    [CushionColourID] INT NOT NULL DEFAULT 0,
+    [Awning] INT NOT NULL DEFAULT 0,
+    [ChassisTypeID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_FloorPlan] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SecondDescription] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_JobProductColour] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ProductColourObjectID] INT NOT NULL DEFAULT 0,
+    [ProductMaterialID] INT NOT NULL DEFAULT 0,
+    [IsAllMaterials] INT NOT NULL DEFAULT 0,
+    [ProductColourID] INT NOT NULL DEFAULT 0,
+    [AutoSubstituteOnChangeOfColour] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Production lines: years, calendar periods and days, cycles with their lines and variants, product groups, and the production schedule.
+CREATE TABLE [MFG_ProductionLineYear] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [Name] NVARCHAR(255) NULL,
+    [EndDate] DATETIME NULL,
+    [NoOfPeriods] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ParentYearID] INT NOT NULL DEFAULT 0,
+    [RevisionNumber] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCalendar] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineYearID] INT NOT NULL DEFAULT 0,
+    [PeriodCode] NVARCHAR(255) NULL,
+    [PeriodStartDate] DATETIME NULL,
+    [PeriodEndDate] DATETIME NULL,
+    [PeriodName] NVARCHAR(255) NULL,
+    [PeriodShortName] NVARCHAR(255) NULL,
+    [PeriodStatusID] INT NOT NULL DEFAULT 0,
+    [DefaultDailyQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DefaultDailyStages] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineDay] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineYearID] INT NOT NULL DEFAULT 0,
+    [DayDate] DATETIME NULL,
+    [UnAvailableStatusID] INT NOT NULL DEFAULT 0,
+    [DefaultDailyQty] INT NOT NULL DEFAULT 0,
+    [DefaultDailyStages] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycle] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductLineID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Revision] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycleLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [Position] INT NOT NULL DEFAULT 0,
+    [Qty] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductLineCycleID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycleVariant] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [Position] INT NOT NULL DEFAULT 0,
+    [Qty] INT NOT NULL DEFAULT 0,
+    [ProductLineCycleLineID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionSchedule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ScheduleDate] DATETIME NULL,
+    [VIN] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [RunNumber] NVARCHAR(255) NULL,
+    [OnLineDate] DATETIME NULL,
+    [OffLineDate] DATETIME NULL,
+    [OnLineSequence] INT NOT NULL DEFAULT 0,
+    [AssemblyOrder] INT NOT NULL DEFAULT 0,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [IsRecalculateDates] INT NOT NULL DEFAULT 0,
+    [IsCancelled] INT NOT NULL DEFAULT 0,
+    [ProductionLineCycleVariantID] INT NOT NULL DEFAULT 0
+)
+GO
+
+-- shared with warehouse: package numbers (pre-printed or generated labels for packages and pallets); a batch card
+-- completion names its package number (clsBatchCardCompletion).
+CREATE TABLE [WMS_PackageNumber] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PackageNumber] NVARCHAR(255) NULL,
+    [BarCode] NVARCHAR(255) NULL,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PrefixID] INT NOT NULL DEFAULT 0,
+    [ReservedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A customer's own costs of a product from EffectiveDate on (lib/Pricing's cls_CustomerProductCost; customer cost updates, clsMFG_CostUpdate).
+CREATE TABLE [CustomerProductCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EffectiveDate] DATETIME NULL,
+    [CostPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MaterialCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LabourCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OverheadCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExternalProcCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PackagingCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- The area's database functions and procedure, written from their callers. They wait, commented out, until the
+-- stand-in takes CREATE FUNCTION / CREATE PROCEDURE batches, recursive WITH and STRING_AGG ... WITHIN GROUP (issue 12);
+-- then each line loses its leading "--   " and each "--   GO" becomes a GO line.
+--   -- Where a completion or a plan falls (dbo.GetCompletionShiftDetails(date, ShiftID), CROSS APPLY in clsBatchCardPlan,
+--   -- clsBatchCardCompletion, clsPlanMoveScheduledItems, clsShiftPlanning, clsTimeCard, clsModifyTraceabilityFunction):
+--   -- the start of the shift that holds the date (a date alone is the shift starting that day; a time up to the end of an
+--   -- overnight shift belongs to the shift that started the day before), that start's date, and the reporting date (the
+--   -- start date moved on by the shift's ReportingDateAdjust days). No row for an unknown shift.
+--   CREATE FUNCTION dbo.GetCompletionShiftDetails (@CompletionDate DATETIME, @ShiftID INT)
+--   RETURNS TABLE
+--   AS
+--   RETURN
+--       SELECT [D].[ShiftStartDateTime],
+--              CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME) AS [ShiftStartDateOnly],
+--              DATEADD(day, [D].[ReportingDateAdjust], CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME)) AS [ShiftReportingDate]
+--       FROM (SELECT DATEADD(minute, [M].[StartMinutes],
+--                        DATEADD(day, CASE WHEN [M].[Minutes] > 0 AND [M].[EndMinutes] < [M].[StartMinutes] AND [M].[Minutes] <= [M].[EndMinutes] THEN -1 ELSE 0 END, [M].[Day])) AS [ShiftStartDateTime],
+--                    [M].[ReportingDateAdjust]
+--             FROM (SELECT CAST(CAST(@CompletionDate AS DATE) AS DATETIME) AS [Day],
+--                          DATEDIFF(minute, CAST(CAST(@CompletionDate AS DATE) AS DATETIME), @CompletionDate) AS [Minutes],
+--                          DATEDIFF(minute, CAST(CAST([Shift].[StartTime] AS DATE) AS DATETIME), [Shift].[StartTime]) AS [StartMinutes],
+--                          DATEDIFF(minute, CAST(CAST([Shift].[EndTime] AS DATE) AS DATETIME), [Shift].[EndTime]) AS [EndMinutes],
+--                          [Shift].[ReportingDateAdjust]
+--                   FROM [Shift]
+--                   WHERE [Shift].[ID] = @ShiftID) AS [M]) AS [D]
+--   GO
+--   -- The batch cards of a master batch and all their sub batches (EXEC FML_MasterBatchGetSubBatches in clsMasterBatch and
+--   -- clsMasterBatchPlanning): one row of two comma lists in the same order, the batch card IDs and their dependency depth
+--   -- (1 for the master batch's own cards, one more for each level of sub batch below), deepest first, so a caller that
+--   -- reads the lists from the end meets each parent before its children. Empty lists when there are none.
+--   CREATE PROCEDURE FML_MasterBatchGetSubBatches
+--       @MasterBatchID INT
+--   AS
+--   BEGIN
+--       WITH [SubBatches] ([ID], [Depth]) AS (
+--           SELECT [BC].[ID], 1
+--           FROM [FML_BatchCard] [BC]
+--           WHERE [BC].[MasterBatchID] = @MasterBatchID
+--             AND NOT EXISTS (SELECT 1 FROM [FML_BatchCard] [P]
+--                             WHERE [P].[ID] = [BC].[ParentBatchCardID] AND [P].[ID] <> [BC].[ID] AND [P].[MasterBatchID] = @MasterBatchID)
+--           UNION ALL
+--           SELECT [C].[ID], [S].[Depth] + 1
+--           FROM [FML_BatchCard] [C]
+--           INNER JOIN [SubBatches] [S] ON [C].[ParentBatchCardID] = [S].[ID] AND [C].[ID] <> [S].[ID]
+--       )
+--       SELECT ISNULL(STRING_AGG(CAST([ID] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [BatchCardIDs],
+--              ISNULL(STRING_AGG(CAST([Depth] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [Depths]
+--       FROM [SubBatches]
+--   END
+--   GO
+--   -- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
+--   -- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
+--   CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
+--   RETURNS DECIMAL(18,6)
+--   AS
+--   BEGIN
+--       RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
+--                      WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
+--                      ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
+--   END
+--   GO
+--   -- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
+--   -- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
+--   -- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
+--   CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
+--   RETURNS DECIMAL(18,6)
+--   AS
+--   BEGIN
+--       RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
+--                                  WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
+--                                  ORDER BY [Active] DESC, [ID]), 1)
+--   END
+--   GO
+--   -- shared with transport: a UTC date and time in a time zone's local time (dbo.ConvertFromUTCDate(date, TimeZoneID,
+--   -- Offset, DSTUsedFlag), clsQA_Answer, clsPreTripAnswerLine, clsWorkDiaryLine): the zone's offset in hours, one hour
+--   -- more when the zone uses daylight saving and a [TimeZoneDSTDate] period of the zone holds the date, as
+--   -- clsTimeZone.GetOffset reckons it.
+--   CREATE FUNCTION dbo.ConvertFromUTCDate (@UTCDate DATETIME, @TimeZoneID INT, @Offset FLOAT, @DSTUsedFlag INT)
+--   RETURNS DATETIME
+--   AS
+--   BEGIN
+--       RETURN DATEADD(minute, CAST(ROUND((@Offset
+--                  + CASE WHEN @DSTUsedFlag = 1 AND EXISTS (SELECT 1 FROM [TimeZoneDSTDate]
+--                                                           WHERE [TimeZoneID] = @TimeZoneID
+--                                                             AND [StartDate] <= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate)
+--                                                             AND [EndDate] >= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate))
+--                         THEN 1 ELSE 0 END) * 60, 0) AS INT), @UTCDate)
+--   END
+--   GO
+--   -- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
+--   -- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
+--   -- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
+--   -- its own formula is costed through that formula's lines instead), over the units a base batch makes (BaseQty in the
+--   -- formula's unit, turned into the product's stock unit). Labour and overhead: the default procedure's hours for the
+--   -- product per base batch at the direct and overhead hourly rates of the formula's default work centre, over the same
+--   -- units. External: 0 (a formula has no outside processes). @BestListOnly and @ShowZeroCosts are the list's display
+--   -- choices: with @ShowZeroCosts 0 a product whose costs are all 0 gives no row.
+--   CREATE FUNCTION dbo.GetFormulaCosts (@ProductID INT, @CostDate DATETIME, @DrillDown INT, @BestListOnly INT,
+--                                        @ShowZeroCosts INT, @PricingMethod INT, @CustomerID INT)
+--   RETURNS TABLE
+--   AS
+--   RETURN
+--       WITH [Lines] ([ProductID], [Factor], [IsPackaging], [Depth]) AS (
+--           SELECT [L].[ProductID], CAST([L].[Quantity] AS FLOAT), [L].[IsPackaging], 1
+--           FROM [Product] [P]
+--           INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [P].[FormulaID] AND [L].[ProductID] > 0
+--           WHERE [P].[ID] = @ProductID
+--           UNION ALL
+--           SELECT [L].[ProductID], [X].[Factor] * [L].[Quantity] / [F].[BaseQty], [X].[IsPackaging], [X].[Depth] + 1
+--           FROM [Lines] [X]
+--           INNER JOIN [Product] [P] ON [P].[ID] = [X].[ProductID] AND [P].[FormulaID] > 0
+--           INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
+--           INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [F].[ID] AND [L].[ProductID] > 0
+--           WHERE @DrillDown = 1 AND [X].[Depth] < 20
+--       ),
+--       [Costed] ([IsPackaging], [Cost]) AS (
+--           SELECT [X].[IsPackaging],
+--                  [X].[Factor] * ISNULL(CASE WHEN @PricingMethod = 1 THEN
+--                                            (SELECT TOP 1 [CPC].[CostPrice] FROM [CustomerProductCost] [CPC]
+--                                             WHERE [CPC].[CustomerID] = @CustomerID AND [CPC].[ProductID] = [X].[ProductID] AND [CPC].[EffectiveDate] <= @CostDate
+--                                             ORDER BY [CPC].[EffectiveDate] DESC, [CPC].[ID] DESC)
+--                                        END, dbo.GetProductCost([X].[ProductID], @CostDate))
+--           FROM [Lines] [X]
+--           WHERE NOT (@DrillDown = 1 AND EXISTS (SELECT 1 FROM [Product] [P2]
+--                                                 INNER JOIN [FML_Formula] [F2] ON [F2].[ID] = [P2].[FormulaID] AND [F2].[BaseQty] > 0
+--                                                 INNER JOIN [FML_FormulaLine] [L2] ON [L2].[FormulaID] = [F2].[ID] AND [L2].[ProductID] > 0
+--                                                 WHERE [P2].[ID] = [X].[ProductID]))
+--       ),
+--       [Batch] ([ProductID], [Units], [LabourHours], [OverheadHours], [DirectHour], [OverheadHour]) AS (
+--           SELECT [P].[ID],
+--                  [F].[BaseQty] * ISNULL((SELECT TOP 1 [U].[ConversionQty] FROM [ProdAltUOM] [U] WHERE [U].[ProductID] = [P].[ID] AND [U].[UOMID] = [F].[UOMID] ORDER BY [U].[Active] DESC, [U].[ID]), 1),
+--                  ISNULL((SELECT TOP 1 [PFP].[LabourHours] FROM [FML_Procedure] [PR]
+--                          INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
+--                          WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
+--                  ISNULL((SELECT TOP 1 [PFP].[OverheadHours] FROM [FML_Procedure] [PR]
+--                          INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
+--                          WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
+--                  ISNULL((SELECT TOP 1 [WC].[DirectHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
+--                          WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0),
+--                  ISNULL((SELECT TOP 1 [WC].[OverheadHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
+--                          WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0)
+--           FROM [Product] [P]
+--           INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
+--           WHERE [P].[ID] = @ProductID
+--       )
+--       SELECT [B].[ProductID],
+--              ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 0), 0) / [B].[Units] AS [MaterialCost],
+--              [B].[LabourHours] * [B].[DirectHour] / [B].[Units] AS [LabourCost],
+--              [B].[OverheadHours] * [B].[OverheadHour] / [B].[Units] AS [OverheadCost],
+--              ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 1), 0) / [B].[Units] AS [PackagingCost],
+--              CAST(0 AS FLOAT) AS [ExternalCost]
+--       FROM [Batch] [B]
+--       WHERE [B].[Units] > 0
+--         AND (@ShowZeroCosts = 1 OR ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C]), 0) + [B].[LabourHours] * [B].[DirectHour] + [B].[OverheadHours] * [B].[OverheadHour] > 0)
+--   GO
+--   -- The theoretical unit costs of a product made by a bill of materials (SELECT * FROM dbo.GetBOMProducts(BOMID, date,
+--   -- 1, 1) in clsMFG_CostUpdate): one row for the BOM's product. Material: every component at the foot of the BOM's tree
+--   -- at its cost on the date, times the quantities down its branch. With @IncludeRouting 1 labour and overhead come from
+--   -- the operations of the BOM's default routing: set-up hours spread over the routing's batch size plus fabrication
+--   -- hours, at the direct and overhead hourly rates of each operation's work centre; operations at an offsite work
+--   -- centre give their process unit cost as the external cost instead. @SummaryOnly 1 (the only value its callers pass)
+--   -- gives that one row.
+--   CREATE FUNCTION dbo.GetBOMProducts (@BOMID INT, @CostDate DATETIME, @SummaryOnly INT, @IncludeRouting INT)
+--   RETURNS TABLE
+--   AS
+--   RETURN
+--       WITH [Tree] ([ID], [ProductID], [Factor], [Depth]) AS (
+--           SELECT [BP].[ID], [BP].[ProductID], CAST(1 AS FLOAT), 0
+--           FROM [MFG_BOMProcess] [BP]
+--           WHERE [BP].[BOMID] = @BOMID AND [BP].[ParentID] = 0
+--           UNION ALL
+--           SELECT [C].[ID], [C].[ProductID], [T].[Factor] * [C].[Quantity], [T].[Depth] + 1
+--           FROM [Tree] [T]
+--           INNER JOIN [MFG_BOMProcess] [C] ON [C].[ParentID] = [T].[ID] AND [C].[BOMID] = @BOMID AND [C].[ID] <> [T].[ID]
+--           WHERE [T].[Depth] < 20
+--       ),
+--       [Operations] ([Hours], [DirectHour], [OverheadHour], [Offsite], [ProcessUnitCost]) AS (
+--           SELECT [O].[SetupHours] / CASE WHEN [R].[BatchSize] > 0 THEN [R].[BatchSize] ELSE 1 END + [O].[FabricationHours],
+--                  [WC].[DirectHour], [WC].[OverheadHour], [WC].[Offsite], [O].[ProcessUnitCost]
+--           FROM [MFG_RoutingDetail] [R]
+--           INNER JOIN [MFG_RoutingOperation] [O] ON [O].[RoutingDetailID] = [R].[ID]
+--           INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [O].[WorkCentreID]
+--           WHERE [R].[BOMID] = @BOMID AND [R].[DefaultEntry] = 1 AND [R].[Active] = 1 AND @IncludeRouting = 1
+--       )
+--       SELECT [B].[ProductID],
+--              ISNULL((SELECT SUM([T].[Factor] * dbo.GetProductCost([T].[ProductID], @CostDate)) FROM [Tree] [T]
+--                      WHERE [T].[Depth] > 0 AND NOT EXISTS (SELECT 1 FROM [MFG_BOMProcess] [K] WHERE [K].[ParentID] = [T].[ID] AND [K].[BOMID] = @BOMID AND [K].[ID] <> [T].[ID])), 0) AS [MaterialCost],
+--              ISNULL((SELECT SUM([O].[Hours] * [O].[DirectHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [LabourCost],
+--              ISNULL((SELECT SUM([O].[Hours] * [O].[OverheadHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [OverheadCost],
+--              ISNULL((SELECT SUM([O].[ProcessUnitCost]) FROM [Operations] [O] WHERE [O].[Offsite] <> 0), 0) AS [ExternalCost]
+--       FROM [MFG_BOM] [B]
+--       WHERE [B].[ID] = @BOMID AND @SummaryOnly = 1
+--   GO
+-- Stored statement grdStockPutawayBatchBin (clsPutAwayBatchBin.GetPutAwayBatchBins): the batches and bins of a put-away
+-- (%PutAwayID%), every column Populate_WMS_PutAwayBatchBin reads, with the product and bin the grid shows (%LangID%).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdStockPutawayBatchBin',
+    'SELECT PBB.[ID], PBB.[PutAwayID], PBB.[PrincipalID], PBB.[ProductID], Product.[Code] AS [ProductCode],
+        CASE WHEN Product_ML.[ID] IS NULL THEN Product.[LongDescription] ELSE Product_ML.[LongDescription] END AS [ProductDescription],
+        PBB.[SerialBatch], PBB.[GradeID], PBB.[UseByDate], PBB.[MfgDate], PBB.[StockQty], PBB.[PickedQty],
+        PBB.[BinLocationID], BIN.[Code] AS [BinLocationCode], PBB.[UOMID], PBB.[PackageID], PBB.[MixName], PBB.[IssueNo]
+    FROM [WMS_PutAwayBatchBin] PBB
+    LEFT JOIN [Product] ON Product.[ID] = PBB.[ProductID]
+    LEFT JOIN [Product_ML] ON (Product_ML.[ProductID] = Product.[ID] AND Product_ML.[LanguageID] = %LangID%)
+    LEFT JOIN [WMS_BinLocation] BIN ON BIN.[ID] = PBB.[BinLocationID]
+    WHERE PBB.[PutAwayID] = %PutAwayID%',
+    'PBB.[ID]', 0, 0, 0, 0, 0, 'The batches and bins of one put-away', 'Put-away batches')
+GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
 -- POS: the activity log of the tills (POSActivityID an EnumPOSActivityLog), the screens' controls (click functions,

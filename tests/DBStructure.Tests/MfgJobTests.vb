@@ -116,4 +116,43 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SavedJobIsReadBackWithItsScrapCompletionAndVarianceLists()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", eMFGJobStatus.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+
+        Dim typRead As cls_MFG_Job = clsJob.GetMFG_Job(typJob.ID, True)
+
+        Assert.Equal("JOB-1", typRead.JobNumber)
+        Assert.Equal(#3/5/2027#, typRead.ScheduledFinishDate)
+        ' The job's scrap, completion and variance lines (each naming its employee) read empty.
+        Assert.Equal(0, New clsMFGJobScrap(typConnection).GetMFG_JobScrapLines(typJob.ID).Tables(0).Rows.Count)
+        Assert.Equal(0, New clsMFGJobCompleteLine(typConnection).GetMFG_JobCompleteLines(typJob.ID).Tables(0).Rows.Count)
+        Assert.Equal(0, New clsMFGJobVariance(typConnection).GetMFG_JobVariances(typJob.ID).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub JobProductColourIsKeptOncePerJobObjectAndColour()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typColour As New cls_MFG_JobProductColour With {.JobID = 5, .ProductColourObjectID = 11, .ProductColourID = 21, .IsAllMaterials = 1}
+
+        Assert.True(clsMFGJobProductColour.InsertMFG_JobProductColour(typConnection, typColour))
+        ' The same object and colour again for the job is refused.
+        Assert.False(clsMFGJobProductColour.InsertMFG_JobProductColour(typConnection, New cls_MFG_JobProductColour With {.JobID = 5, .ProductColourObjectID = 11, .ProductColourID = 21}))
+
+        Assert.True(clsMFGJobProductColour.ifExistsMFG_JobProductColour(typColour, typConnection))
+        Dim lstColours As List(Of clsJobProductSubstitution) = clsMFGJobProductColour.GetMFG_JobSummaryColour_list(5, False, typConnection)
+        Assert.Equal(1, lstColours.Count)
+        Assert.Equal(11L, lstColours(0).ProductColourObjectID)
+        Assert.Equal(21L, lstColours(0).ChangeToProductColourID)
+        Assert.Equal(0, clsMFGJobProductColour.GetMFG_JobSummaryColour_list(6, False, typConnection).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
