@@ -999,7 +999,11 @@ CREATE TABLE [TaskSchedule] (
     [RunNow] INT NOT NULL DEFAULT 0,
     [MaxRunTimeSeconds] INT NOT NULL DEFAULT 0,
     [AbortNow] INT NOT NULL DEFAULT 0,
-    [MaxInstances] INT NOT NULL DEFAULT 1
+    [MaxInstances] INT NOT NULL DEFAULT 1,
+    [DateLastRun] DATETIME NULL,
+    [DateLastRunCompleted] DATETIME NULL,
+    [DateLastRunSkipped] DATETIME NULL,
+    [RunNowRequested] DATETIME NULL
 )
 GO
 CREATE TABLE [TaskScheduleDayTime] (
@@ -1297,7 +1301,8 @@ CREATE TABLE [TMS_Consignment] (
     [LabelPrintCount] INT NOT NULL DEFAULT 0,
     [DestinationDeliveredDate] DATETIME NULL,
     [PickupAttempts] INT NOT NULL DEFAULT 0,
-    [PODID] INT NOT NULL DEFAULT 0
+    [PODID] INT NOT NULL DEFAULT 0,
+    [PODImageFilename] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [DocumentTemplate] (
@@ -1531,7 +1536,9 @@ CREATE TABLE [TMS_CNItemLine] (
     [Barcode2D] NVARCHAR(255) NULL,
     [ArticleNumber] NVARCHAR(255) NULL,
     [PODID] INT NOT NULL DEFAULT 0,
-    [ChildCNItemLineID] INT NOT NULL DEFAULT 0
+    [ChildCNItemLineID] INT NOT NULL DEFAULT 0,
+    [BarcodeImage] VARBINARY(MAX) NULL,
+    [LabelVerified] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [TMS_ConsignmentPlanning] (
@@ -1730,7 +1737,8 @@ CREATE TABLE [TMS_ConsignmentCost] (
     [ExtraCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [TotalCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [Forwarding_OnforwarderID] INT NOT NULL DEFAULT 0,
-    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL
+    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL,
+    [ImportOnForwardCost] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [TMS_ConsignmentContainer] (
@@ -2226,7 +2234,9 @@ CREATE TABLE [TMS_Manifest] (
     [UserDef1] NVARCHAR(255) NULL,
     [UserDef2] NVARCHAR(255) NULL,
     [CarrierInvoiceID] INT NOT NULL DEFAULT 0,
-    [DepartmentID] INT NOT NULL DEFAULT 0
+    [DepartmentID] INT NOT NULL DEFAULT 0,
+    [PickListPrintCount] INT NOT NULL DEFAULT 0,
+    [TotalRevenueUpdated] DATETIME NULL
 )
 GO
 CREATE TABLE [TMS_ManifestContainer] (
@@ -4190,7 +4200,13 @@ CREATE TABLE [TMS_TripPlanActLine] (
     [CompCompliesFlag] INT NOT NULL DEFAULT 1,
     [BreachTime] DATETIME NULL,
     [ReasonID] INT NOT NULL DEFAULT 0,
-    [RuleID] INT NOT NULL DEFAULT 0
+    [RuleID] INT NOT NULL DEFAULT 0,
+    [Location] NVARCHAR(255) NULL,
+    [BreakTypeID] INT NOT NULL DEFAULT 0,
+    [BreakLength] FLOAT NOT NULL DEFAULT 0,
+    [Odometer] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PreTripAnswerID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Creditor (supplier) invoices (clsCreditorInvoice): numbered by the AUTO_NUMBER CREDITOR_INVOICE (and its kin
@@ -4556,7 +4572,9 @@ CREATE TABLE [RouteHeader] (
 GO
 CREATE TABLE [FleetLink] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(255) NULL
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1
 )
 GO
 CREATE TABLE [AuditLog] (
@@ -4891,6 +4909,1583 @@ GO
 -- (issue 12 writes here)
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
 -- (issue 13 writes here)
+-- Consignment credits (clsCNCredit) and their lines.
+CREATE TABLE [TMS_CNCredit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignCreditNo] NVARCHAR(255) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CreditDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(255) NULL,
+    [CreditScopeID] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [EnteredByUserID] INT NOT NULL DEFAULT 0,
+    [WhenCreated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [CustomerManAddress] INT NOT NULL DEFAULT 0,
+    [CustomerAddress] NVARCHAR(255) NULL,
+    [CustomerContactName] NVARCHAR(255) NULL,
+    [CustomerName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_CNCreditLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CNCreditID] INT NOT NULL DEFAULT 0,
+    [DebitLine] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Pickup requests (clsCNPickupRequest): a consignment's fields, kept until the pickup becomes a consignment.
+CREATE TABLE [TMS_CNPickupRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Consignment_Number] NVARCHAR(255) NULL,
+    [Consignment_Reference] NVARCHAR(255) NULL,
+    [Consignment_Date] DATETIME NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NULL,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [SenderAddressID] INT NOT NULL DEFAULT 0,
+    [SenderManAddress] INT NOT NULL DEFAULT 0,
+    [SenderName] NVARCHAR(255) NULL,
+    [SenderContactName] NVARCHAR(255) NULL,
+    [SenderTelephoneNo] NVARCHAR(255) NULL,
+    [SenderAreaID] INT NOT NULL DEFAULT 0,
+    [PickupFlag] INT NOT NULL DEFAULT 0,
+    [PickupDate] DATETIME NULL,
+    [PickupTimeFrom] DATETIME NULL,
+    [PickupTimeTo] DATETIME NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverManAddress] INT NOT NULL DEFAULT 0,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [ReceiverTelephoneNo] NVARCHAR(255) NULL,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [ActualDeliveryDate] DATETIME NULL,
+    [ActualDeliveryTime] DATETIME NULL,
+    [PhysicalStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(MAX) NULL,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [PODRequiredFlag] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(255) NULL,
+    [InsurerOfGoods] NVARCHAR(255) NULL,
+    [InsuredValue] FLOAT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPackGroupID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [OverrideSubTotal] INT NOT NULL DEFAULT 0,
+    [OrgSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [AutoPickup] INT NOT NULL DEFAULT 0,
+    [AutoDelivery] INT NOT NULL DEFAULT 0,
+    [CubicWeight] FLOAT NOT NULL DEFAULT 0,
+    [ChargeWeight] FLOAT NOT NULL DEFAULT 0,
+    [CubicOnForwardWeight] FLOAT NOT NULL DEFAULT 0,
+    [ChargeOnForwardWeight] FLOAT NOT NULL DEFAULT 0,
+    [CustomerManAddress] INT NOT NULL DEFAULT 0,
+    [CustomerName] NVARCHAR(255) NULL,
+    [CustomerAddress] NVARCHAR(255) NULL,
+    [CustomerContactName] NVARCHAR(255) NULL,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Forwarding_PreforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_OnforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_PreforwardingReference] NVARCHAR(255) NULL,
+    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL,
+    [ConsignImported] INT NOT NULL DEFAULT 0,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [SealNo] NVARCHAR(255) NULL,
+    [PrintDate] DATETIME NULL,
+    [PrintCount] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [IsDamaged] INT NOT NULL DEFAULT 0,
+    [IsShort] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNPickupRequestLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [CommodityID] INT NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletTypeID] INT NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] FLOAT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargingMethodID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeFixedAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MinChargeAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTax] FLOAT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(MAX) NULL,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPackGroupID] INT NOT NULL DEFAULT 0,
+    [DGPackTypeDesc] NVARCHAR(255) NULL,
+    [DGNumberOfPacks] INT NOT NULL DEFAULT 0,
+    [DGQty] FLOAT NOT NULL DEFAULT 0,
+    [DG_UOMID] INT NOT NULL DEFAULT 0,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [DGFreightFlag] INT NOT NULL DEFAULT 0,
+    [DGWeightValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DGWeightType] NVARCHAR(255) NULL,
+    [CommodityDetailDesc] NVARCHAR(MAX) NULL
+)
+GO
+-- Pre-deliveries and pre-delivery confirmations: bookings made with receivers before delivery.
+CREATE TABLE [TMS_CNPreDelivery] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [BookedWith] NVARCHAR(255) NULL,
+    [ConfirmationResultID] INT NOT NULL DEFAULT 0,
+    [BookinDate] DATETIME NULL,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNPreDeliveryLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [CNPreDeliveryID] INT NOT NULL DEFAULT 0,
+    [ConfirmedDeliveryDate] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [TMS_PreDeliveryConfirmation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ManifestStartDate] DATETIME NULL,
+    [ManifestFinishDate] DATETIME NULL,
+    [ConsignmentDeliveryDate] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [BookedWith] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_PreDeliveryConfirmationLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DateCreated] DATETIME NULL,
+    [ConfirmResultID] INT NOT NULL DEFAULT 0,
+    [ConfirmedDeliveryDate] DATETIME NULL,
+    [PreDeliveryConfirmationID] INT NOT NULL DEFAULT 0,
+    [ReferenceTableID] INT NOT NULL DEFAULT 0,
+    [ReferenceTableTypeID] INT NOT NULL DEFAULT 0,
+    [AttemptNumber] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Web batches of consignments and the fields the web entry screen shows.
+CREATE TABLE [TMS_CNWebBatch] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Sequence] INT NOT NULL DEFAULT 0,
+    [WebBatchNumber] NVARCHAR(255) NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByWebUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNWebBatchLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TMS_CNWebBatchID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WebConsignmentField] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [ConsignmentFieldID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Barcode scan files and their lines, consignment item barcodes, and the scan log.
+CREATE TABLE [TMS_CNBarcodeScanFile] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LocationRefTypeID] INT NOT NULL DEFAULT 0,
+    [LocationRefID] INT NOT NULL DEFAULT 0,
+    [Filename] NVARCHAR(255) NULL,
+    [DateCreated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_CNBarcodeScanFileLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CNBarcodeScanFileID] INT NOT NULL DEFAULT 0,
+    [TrackingID] INT NOT NULL DEFAULT 0,
+    [CNItemDetailID] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [Scanned] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ConsignmentScanFile] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [Filename] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_CNItemDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ConsignmentLineID] INT NOT NULL DEFAULT 0,
+    [ItemNo] INT NOT NULL DEFAULT 0,
+    [ItemType] INT NOT NULL DEFAULT 0,
+    [BarCode] NVARCHAR(255) NULL,
+    [Scanned] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [BarcodeScanLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Barcode] NVARCHAR(255) NULL,
+    [ScanDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ScanActionID] INT NOT NULL DEFAULT 0,
+    [ManifestQueueID] INT NOT NULL DEFAULT 0,
+    [DepotDockLocationID] INT NOT NULL DEFAULT 0,
+    [ScanQuantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CNItemLineID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Extra charges (fuel levy, transport-mode charges, ...) and their translations.
+CREATE TABLE [ExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [NonEditable] INT NOT NULL DEFAULT 0,
+    [ApplyFuelLevy] INT NOT NULL DEFAULT 0,
+    [ApplyToMinimum] INT NOT NULL DEFAULT 0,
+    [PricingCodePID] INT NOT NULL DEFAULT 0,
+    [UseCostCentreFlag] INT NOT NULL DEFAULT 0,
+    [ManualServiceFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ExtraCharge_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- A consignment's reattempts, number register, import exceptions, BCTI remittances, change log, cost uploads,
+-- pallets, photos, invoice documents, proofs of delivery and pickup.
+CREATE TABLE [TMS_CNReattempts] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ReattemptOption] INT NOT NULL DEFAULT 0,
+    [ReattemptDate] NVARCHAR(255) NULL,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ChargeAmount] FLOAT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNRegister] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentNumber] NVARCHAR(255) NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNImportExceptions] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [RawDataLine] NVARCHAR(255) NULL,
+    [ErrorMessage] NVARCHAR(255) NULL,
+    [FileName] NVARCHAR(255) NULL,
+    [LogWhen] DATETIME NULL,
+    [ConsignmentImportExceptionTypeID] INT NOT NULL DEFAULT 0,
+    [IsExceptionCleared] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentBCTI] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Reconciled] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [BCTI_Reference] NVARCHAR(255) NULL,
+    [BCTI_ProposedAmt] FLOAT NOT NULL DEFAULT 0,
+    [BCTI_PaymentAmt] FLOAT NOT NULL DEFAULT 0,
+    [BCTI_InvoiceNo] NVARCHAR(255) NULL,
+    [BCTI_InvoiceDate] DATETIME NULL,
+    [BCTI_FileDate] DATETIME NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ConsignCreditID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentChangeLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [DateSent] DATETIME NULL,
+    [NotSent] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ConsignmentStatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentCostUpload] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SubcontractorCode] NVARCHAR(255) NULL,
+    [InvoiceNo] NVARCHAR(255) NULL,
+    [Charges] FLOAT NOT NULL DEFAULT 0,
+    [UploadDateTime] DATETIME NULL,
+    [ConsignmentNo] NVARCHAR(255) NULL,
+    [Reversed] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentPallet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [PalletCompanyID] INT NOT NULL DEFAULT 0,
+    [QtyIn] FLOAT NOT NULL DEFAULT 0,
+    [QtyOut] FLOAT NOT NULL DEFAULT 0,
+    [PalletTransferNo] NVARCHAR(255) NULL,
+    [QtyExchange] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentPhotos] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [EventTypeID] INT NOT NULL DEFAULT 0,
+    [FileName] NVARCHAR(255) NULL,
+    [Latitude] FLOAT NOT NULL DEFAULT 0,
+    [Longitude] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [PDAUID] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [ConsignmentInvoiceDocument] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Reference] NVARCHAR(255) NULL,
+    [Filename] NVARCHAR(255) NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [FolderName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_GPSConsignment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GPSConsignmentID] NVARCHAR(255) NULL,
+    [GPSUnitID] NVARCHAR(255) NULL,
+    [GPSJobFound] INT NOT NULL DEFAULT 0,
+    [GPSStatus] NVARCHAR(255) NULL,
+    [GPSText] NVARCHAR(255) NULL,
+    [GPSDateTime] DATETIME NULL,
+    [ICSJobFound] INT NOT NULL DEFAULT 0,
+    [ICSTrackingID] INT NOT NULL DEFAULT 0,
+    [ICSConsignmentID] INT NOT NULL DEFAULT 0,
+    [ICSManifestID] INT NOT NULL DEFAULT 0,
+    [ICSChangedDate] DATETIME NULL,
+    [ICSGPSRequest] NVARCHAR(255) NULL,
+    [ICSGPSRequestDate] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [GPSFleetID] INT NOT NULL DEFAULT 0,
+    [ICSFleetID] INT NOT NULL DEFAULT 0,
+    [ICSUnitID] NVARCHAR(255) NULL,
+    [ICSOrderPosition] INT NOT NULL DEFAULT 0,
+    [GPSOrderPosition] INT NOT NULL DEFAULT 0,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [ICSGPSSystemID] INT NOT NULL DEFAULT 0,
+    [GPSVehicle] NVARCHAR(255) NULL,
+    [GPSDriver] NVARCHAR(255) NULL,
+    [GPSStartTime] DATETIME NULL,
+    [GPSPickUpTime] DATETIME NULL,
+    [GPSCompleteTime] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_POD] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [DateSigned] DATETIME NULL,
+    [ReceivedBy] NVARCHAR(255) NULL,
+    [ConditionID] INT NOT NULL DEFAULT 0,
+    [ConditionNote] NVARCHAR(255) NULL,
+    [Latitude] FLOAT NOT NULL DEFAULT 0,
+    [Longitude] FLOAT NOT NULL DEFAULT 0,
+    [DateArrived] DATETIME NULL,
+    [SignatureImage] VARBINARY(MAX) NULL,
+    [ManifestID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_POP] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [Signature] VARBINARY(MAX) NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ReasonNote] NVARCHAR(255) NULL,
+    [Lat] FLOAT NOT NULL DEFAULT 0,
+    [Long] FLOAT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [DateTime] DATETIME NULL,
+    [DateArrived] DATETIME NULL,
+    [ProcessedDatetime] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_POP_CNItemLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POPID] INT NOT NULL DEFAULT 0,
+    [ProcessedDateTime] DATETIME NULL,
+    [CNItemLineID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ReasonNote] NVARCHAR(255) NULL,
+    [ManifestLineID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Who pays, and which depot serves: commodity debtors, default debtors, sender/receiver depots, area-to-area customers,
+-- dangerous goods pairs that may not travel together, and the delivery cycle.
+CREATE TABLE [TMS_CommodityDebtor] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CommodityID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [AllowUse] INT NOT NULL DEFAULT 0,
+    [BlockUse] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_DefaultDebtor] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReciprocalFlag] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SenderReceiverDepot] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [AreaID] INT NOT NULL DEFAULT 0,
+    [Distance] FLOAT NOT NULL DEFAULT 0,
+    [IsDefault] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [AreaToAreaCustomer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AreaToAreaID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_DGMatrix] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DGClassID1] INT NOT NULL DEFAULT 0,
+    [DGClassID2] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber1] NVARCHAR(255) NULL,
+    [DGUNIDNumber2] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_DelivCycleSetup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StartDate] DATETIME NULL,
+    [NumCycleWeeks] INT NOT NULL DEFAULT 0,
+    [Monday_Valid] INT NOT NULL DEFAULT 0,
+    [Tuesday_Valid] INT NOT NULL DEFAULT 0,
+    [Wednesday_Valid] INT NOT NULL DEFAULT 0,
+    [Thursday_Valid] INT NOT NULL DEFAULT 0,
+    [Friday_valid] INT NOT NULL DEFAULT 0,
+    [Saturday_valid] INT NOT NULL DEFAULT 0,
+    [Sunday_valid] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Consignment templates: a consignment's columns with the days and dates it is made on.
+CREATE TABLE [TMS_ConsignmentTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Consignment_Number] NVARCHAR(255) NULL,
+    [Consignment_Reference] NVARCHAR(255) NULL,
+    [Consignment_Date] DATETIME NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [SenderManAddress] INT NOT NULL DEFAULT 0,
+    [SenderAddressID] INT NOT NULL DEFAULT 0,
+    [SenderName] NVARCHAR(255) NULL,
+    [SenderContactName] NVARCHAR(255) NULL,
+    [SenderTelephoneNo] NVARCHAR(255) NULL,
+    [SenderAreaID] INT NOT NULL DEFAULT 0,
+    [PickupFlag] INT NOT NULL DEFAULT 0,
+    [PickupDate] DATETIME NULL,
+    [PickupTimeFrom] DATETIME NULL,
+    [PickupTimeTo] DATETIME NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverManAddress] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverTelephoneNo] NVARCHAR(255) NULL,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [ActualDeliveryDate] DATETIME NULL,
+    [ActualDeliveryTime] DATETIME NULL,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [PhysicalStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [PODRequiredFlag] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPAckGroupID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OrgSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OverrideSubTotal] INT NOT NULL DEFAULT 0,
+    [ExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(255) NULL,
+    [Forwarding_PreforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_OnforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_PreforwardingReference] NVARCHAR(255) NULL,
+    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL,
+    [InsurerOfGoods] NVARCHAR(255) NULL,
+    [InsuredValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [AutoPickup] INT NOT NULL DEFAULT 0,
+    [AutoDelivery] INT NOT NULL DEFAULT 0,
+    [CubicWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CubicOnForwardWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeOnForwardWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CustomerManAddress] INT NOT NULL DEFAULT 0,
+    [CustomerAddress] NVARCHAR(255) NULL,
+    [CustomerContactName] NVARCHAR(255) NULL,
+    [CustomerName] NVARCHAR(255) NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [CNQuoteID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ConsignImported] INT NOT NULL DEFAULT 0,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [Pickup_Monday] INT NOT NULL DEFAULT 0,
+    [Pickup_Tuesday] INT NOT NULL DEFAULT 0,
+    [Pickup_Wednesday] INT NOT NULL DEFAULT 0,
+    [Pickup_Thursday] INT NOT NULL DEFAULT 0,
+    [Pickup_Friday] INT NOT NULL DEFAULT 0,
+    [Pickup_Saturday] INT NOT NULL DEFAULT 0,
+    [Pickup_Sunday] INT NOT NULL DEFAULT 0,
+    [AutoCreate] INT NOT NULL DEFAULT 0,
+    [AutoCreate_StartDate] DATETIME NULL,
+    [AutoCreate_EndDate] DATETIME NULL,
+    [AutoCreate_DaysPriorToPickup] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [PickupDepotID] INT NOT NULL DEFAULT 0,
+    [DeliveryDepotID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentTemplateLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [CommodityID] INT NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletTypeID] INT NOT NULL DEFAULT 0,
+    [PalletSpaces] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargingMethodID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeFixedAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MinChargeAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPackGroupID] INT NOT NULL DEFAULT 0,
+    [DGPackTypeDesc] NVARCHAR(255) NULL,
+    [DGNumberOfPacks] INT NOT NULL DEFAULT 0,
+    [DGQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DG_UOMID] INT NOT NULL DEFAULT 0,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [DGFreightFlag] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentTemplateExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Priority] INT NULL,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FixedAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [Override] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [AutoPopulated] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedByContext] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Containers and where each one is.
+CREATE TABLE [TMS_Container] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ContainerTypeID] INT NOT NULL DEFAULT 0,
+    [ContainerNo] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ContainerTracking] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ArrivedDate] DATETIME NULL
+)
+GO
+-- Manifest activities, consignment costs per manifest, reasons lines were not delivered, the extra costs a
+-- manifest carries, and the queue of device requests on manifests.
+CREATE TABLE [TMS_ManifestActivity] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [DurationDay] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DurationHour] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DurationMinute] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestConsignmentCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [Cost] FLOAT NOT NULL DEFAULT 0,
+    [Override] INT NOT NULL DEFAULT 0,
+    [ManifestRevenue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_ManifestLineNotDeliveredReason] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestLineID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ReasonNote] NVARCHAR(255) NULL,
+    [CreatedDateTime] DATETIME NULL,
+    [CreatedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ExtraCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [NonEditable] INT NOT NULL DEFAULT 0,
+    [DefaultUOMID] INT NOT NULL DEFAULT 0,
+    [PricingCodeID] INT NOT NULL DEFAULT 0,
+    [ApplyFuelLevy] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ExtraCost_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TMS_ExtraCostID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PDA_ManifestQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [UpdateType] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [WhenQueued] DATETIME NULL,
+    [Processed] INT NOT NULL DEFAULT 0
+)
+GO
+-- Manifest templates (clsTMS_ManifestTemplate): a manifest's columns with the days it runs on, its fleet and runs.
+CREATE TABLE [TMS_ManifestTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [LastAutoCreated] DATETIME NULL,
+    [ManifestNumber] NVARCHAR(255) NULL,
+    [DateEntered] DATETIME NULL,
+    [FromDepotID] INT NOT NULL DEFAULT 0,
+    [ToDepotID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EstStartDateTime] DATETIME NULL,
+    [EstFinishDateTime] DATETIME NULL,
+    [ActStartDateTime] DATETIME NULL,
+    [ActFinishDateTime] DATETIME NULL,
+    [StartOdometer] INT NOT NULL DEFAULT 0,
+    [FinishOdometer] INT NOT NULL DEFAULT 0,
+    [RouteCodeID] INT NOT NULL DEFAULT 0,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [LoadTypeID] INT NOT NULL DEFAULT 0,
+    [LoadedBy] NVARCHAR(255) NULL,
+    [SealNumber] NVARCHAR(255) NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [TruckID] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [SubcontractorRegNo] NVARCHAR(255) NULL,
+    [SubcontractorInvoiceRef] NVARCHAR(255) NULL,
+    [SubcontractorCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [Vessel] NVARCHAR(255) NULL,
+    [CarrierInvoiceRef] NVARCHAR(255) NULL,
+    [CarrierCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(255) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [ManifestKilometres] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ManifestHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [FromLocationType] INT NOT NULL DEFAULT 0,
+    [ToLocationType] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [OverrideCarrierCost] INT NOT NULL DEFAULT 0,
+    [OverrideSubCost] INT NOT NULL DEFAULT 0,
+    [TotalCosts] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CarrierInvoiceID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Pickup_Monday] INT NOT NULL DEFAULT 0,
+    [Pickup_Tuesday] INT NOT NULL DEFAULT 0,
+    [Pickup_Wednesday] INT NOT NULL DEFAULT 0,
+    [Pickup_Thursday] INT NOT NULL DEFAULT 0,
+    [Pickup_Friday] INT NOT NULL DEFAULT 0,
+    [Pickup_Saturday] INT NOT NULL DEFAULT 0,
+    [Pickup_Sunday] INT NOT NULL DEFAULT 0,
+    [AutoCreate] INT NOT NULL DEFAULT 0,
+    [AutoCreate_StartDate] DATETIME NULL,
+    [AutoCreate_EndDate] DATETIME NULL,
+    [AutoCreate_DaysPriorToPickup] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_ManifestFleetTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletSpaces] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Consignments] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestDeliveryRunTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Delivery runs: a depot's runs, the postcodes and suburbs each serves, and the days it leaves.
+CREATE TABLE [DeliveryRun] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DoNotScheduleFlag] INT NOT NULL DEFAULT 0,
+    [AutoManifestTimeFrom] DATETIME NULL,
+    [AutoManifestTimeTo] DATETIME NULL,
+    [CutOffTime] DATETIME NULL,
+    [NextDayCutOffFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DeliveryRun_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL
+)
+GO
+CREATE TABLE [DeliveryRunPostCode] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [PostCode] NVARCHAR(255) NULL,
+    [Suburb] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [DeliveryRunDay] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [OffsetDays] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL
+)
+GO
+-- Driver payments: one-off payments, and payment sheets with their detail lines.
+CREATE TABLE [TMS_DriverPayment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PaymentNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [RunsheetID] INT NOT NULL DEFAULT 0,
+    [OperatingDepotID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [Amount] FLOAT NOT NULL DEFAULT 0,
+    [Remarks] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_DriverPaymtHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [PaymentNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [HourlyRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TotalDeliveryHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalPickupHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalDeliveryCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalPickupCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [Printed] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_DriverPaymtDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkingDate] DATETIME NULL,
+    [HourlyRate] FLOAT NOT NULL DEFAULT 0,
+    [WorkingHours] FLOAT NOT NULL DEFAULT 0,
+    [LineNotes] NVARCHAR(255) NULL,
+    [LineTotalCost] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [Override] INT NOT NULL DEFAULT 0,
+    [DriverPaymtHeaderID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Subcontractors, their payments, invoice uploads and zones (postcodes they serve).
+CREATE TABLE [TMS_Subcontractor] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LabelPrinterName] NVARCHAR(255) NULL,
+    [DoNotAutoPrintLabels] INT NOT NULL DEFAULT 0,
+    [ConsignmentLabelFormatID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [AdminFeePercentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Licence] NVARCHAR(255) NULL,
+    [ExpiryDate] DATETIME NULL,
+    [VehicleMake] NVARCHAR(255) NULL,
+    [VehicleModel] NVARCHAR(255) NULL,
+    [VehicleYear] NVARCHAR(255) NULL,
+    [VehicleRegistration] NVARCHAR(255) NULL,
+    [VehicleRadioSerialNo] NVARCHAR(255) NULL,
+    [VehicleCom] NVARCHAR(255) NULL,
+    [Incorporated] INT NOT NULL DEFAULT 0,
+    [CostCalculationMethodPID] INT NOT NULL DEFAULT 0,
+    [WebAddress] NVARCHAR(255) NULL,
+    [RequiresFreightDimensions] INT NOT NULL DEFAULT 0,
+    [ConnotePrefix] NVARCHAR(255) NULL,
+    [ConnoteNumberLength] INT NOT NULL DEFAULT 0,
+    [ConnoteNumberStartAt] INT NOT NULL DEFAULT 0,
+    [RequiresPackageWeight] INT NOT NULL DEFAULT 0,
+    [ServiceCodeID] INT NOT NULL DEFAULT 0,
+    [PostagePaid] INT NOT NULL DEFAULT 0,
+    [ImportConsignmentCost] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SubcontractorPaymentHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [PaymentNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [HourlyRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TotalDeliveryHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalPickupHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalDeliveryCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalPickupCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [Printed] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SubcontractorPaymentDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkingDate] DATETIME NULL,
+    [HourlyRate] FLOAT NOT NULL DEFAULT 0,
+    [WorkingHours] FLOAT NOT NULL DEFAULT 0,
+    [LineNotes] NVARCHAR(255) NULL,
+    [LineTotalCost] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [Override] INT NOT NULL DEFAULT 0,
+    [SubcontractorPaymentHeaderID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_SubcontractorInvoiceUpload] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SubcontractorCode] NVARCHAR(255) NULL,
+    [ConsignmentNo] NVARCHAR(255) NULL,
+    [InvoiceNo] NVARCHAR(255) NULL,
+    [Charges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UploadDateTime] DATETIME NULL,
+    [ManifestNo] NVARCHAR(255) NULL,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [Reversed] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_SubcontractorZone] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TransitDays] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_SubcontractorZoneLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SubcontractorZoneID] INT NOT NULL DEFAULT 0,
+    [PostCodeID] INT NOT NULL DEFAULT 0,
+    [DepotCode] NVARCHAR(255) NULL
+)
+GO
+-- Fleet: linked fleet units, fuel transactions, items for attention, tyre types and repairs.
+CREATE TABLE [FleetLinkLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [FleetLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_FuelTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TransDate] DATETIME NULL,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [DistanceTravelled] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [TransNumber] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [PaymentTypeID] INT NOT NULL DEFAULT 0,
+    [AccountCardID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [LocationDesc] NVARCHAR(255) NULL,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [RefNumber] NVARCHAR(255) NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ManifestJobType] INT NOT NULL DEFAULT 0,
+    [IndicatedOdomKms] INT NOT NULL DEFAULT 0,
+    [ActualOdomKms] INT NOT NULL DEFAULT 0,
+    [FuelTypeID] INT NOT NULL DEFAULT 0,
+    [Litres] FLOAT NOT NULL DEFAULT 0,
+    [Price] FLOAT NOT NULL DEFAULT 0,
+    [Discount] FLOAT NOT NULL DEFAULT 0,
+    [Rebate] FLOAT NOT NULL DEFAULT 0,
+    [TransFee] FLOAT NOT NULL DEFAULT 0,
+    [TotalPrice] FLOAT NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(MAX) NULL,
+    [Validated] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_ItemForAttention] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [RequiredDate] DATETIME NULL,
+    [CompletedDate] DATETIME NULL,
+    [ItemDesc] NVARCHAR(255) NULL,
+    [ItemDetail] NVARCHAR(255) NULL,
+    [PriorityID] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_TyreType] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProposedRetreadKMs] INT NOT NULL DEFAULT 0,
+    [ProposedNewKMs] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ManufacturerID] INT NOT NULL DEFAULT 0,
+    [TyreSize] NVARCHAR(255) NULL,
+    [Width] NVARCHAR(255) NULL,
+    [RimSize] NVARCHAR(255) NULL,
+    [Ply] INT NOT NULL DEFAULT 0,
+    [Specifications] NVARCHAR(255) NULL,
+    [MaxLoad] NVARCHAR(255) NULL,
+    [TreadDepthNew] INT NOT NULL DEFAULT 0,
+    [TreadDepthRenew] INT NOT NULL DEFAULT 0,
+    [TreadPattern] NVARCHAR(255) NULL,
+    [Cost] FLOAT NOT NULL DEFAULT 0,
+    [RecPressure] INT NOT NULL DEFAULT 0,
+    [RecNumRetreads] INT NOT NULL DEFAULT 0,
+    [RotationInterval] INT NOT NULL DEFAULT 0,
+    [ProposedCaseKMs] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_TyreRepairs] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RepairNo] NVARCHAR(255) NULL,
+    [RepairType] INT NOT NULL DEFAULT 0,
+    [TyreID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [RepairDate] DATETIME NULL,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedDate] DATETIME NULL,
+    [EnteredBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [Repairer] NVARCHAR(255) NULL,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [RepairCost] FLOAT NOT NULL DEFAULT 0,
+    [OtherCost] FLOAT NOT NULL DEFAULT 0,
+    [CaseKms] FLOAT NOT NULL DEFAULT 0,
+    [RetreadKms] FLOAT NOT NULL DEFAULT 0,
+    [RetreadCount] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Fatigue: night hours, the regulator's rules and the company's own, trip plans and their planned lines.
+CREATE TABLE [TMS_FatigueSetup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StartNightWorkHour] DATETIME NULL,
+    [FinishNightWorkHour] DATETIME NULL,
+    [StartNightRestHour] DATETIME NULL,
+    [FinishNightRestHour] DATETIME NULL,
+    [LongHoursBaseFigure] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [TimeBeforeRest] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_FatigueRule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LastUpdated] DATETIME NULL,
+    [RuleNo] NVARCHAR(255) NULL,
+    [TimePeriod] FLOAT NOT NULL DEFAULT 0,
+    [MaxWork] FLOAT NOT NULL DEFAULT 0,
+    [MaxLongHours] FLOAT NOT NULL DEFAULT 0,
+    [MinTotalRest] FLOAT NOT NULL DEFAULT 0,
+    [MinRestBlockLength] FLOAT NOT NULL DEFAULT 0,
+    [NightRestFlag] INT NOT NULL DEFAULT 0,
+    [MinConsecutiveDays] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [FatigueSchemeID] INT NOT NULL DEFAULT 0,
+    [HoursBeforeFirst] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CompanyFatigueRule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RuleNo] NVARCHAR(255) NULL,
+    [TimePeriod] FLOAT NOT NULL DEFAULT 0,
+    [MaxWork] FLOAT NOT NULL DEFAULT 0,
+    [MaxLongHours] FLOAT NOT NULL DEFAULT 0,
+    [MinTotalRest] FLOAT NOT NULL DEFAULT 0,
+    [MinRestBlockLength] FLOAT NOT NULL DEFAULT 0,
+    [NightRestFlag] INT NOT NULL DEFAULT 0,
+    [MinConsecutiveDays] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [FatigueSchemeID] INT NOT NULL DEFAULT 0,
+    [HoursBeforeFirst] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_TripPlan] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [TripPlanNo] NVARCHAR(255) NULL,
+    [FromManifestID] INT NOT NULL DEFAULT 0,
+    [ToManifestID] INT NOT NULL DEFAULT 0,
+    [FromDepotID] INT NOT NULL DEFAULT 0,
+    [ToDepotID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [CasualName] NVARCHAR(255) NULL,
+    [CasualApprovedFlag] INT NOT NULL DEFAULT 0,
+    [RouteCodeID] INT NOT NULL DEFAULT 0,
+    [TotalKM] INT NOT NULL DEFAULT 0,
+    [EstDrivingTime] FLOAT NOT NULL DEFAULT 0,
+    [EstOtherTime] FLOAT NOT NULL DEFAULT 0,
+    [EstTotalTripTime] FLOAT NOT NULL DEFAULT 0,
+    [UseBFMFlag] INT NOT NULL DEFAULT 0,
+    [TimeZoneID] INT NOT NULL DEFAULT 0,
+    [EstStartDateTime] DATETIME NULL,
+    [EstFinishDateTime] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [PlanBreachFlag] INT NOT NULL DEFAULT 0,
+    [PlanCompBreachFlag] INT NOT NULL DEFAULT 0,
+    [ActualBreachFlag] INT NOT NULL DEFAULT 0,
+    [ActualCompBreachFlag] INT NOT NULL DEFAULT 0,
+    [FleetRego] NVARCHAR(255) NULL,
+    [FleetSleeperFlag] INT NOT NULL DEFAULT 0,
+    [MedLicenceOverrideFlag] INT NOT NULL DEFAULT 0,
+    [OverrideUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_TripPlanEstLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TripPlanID] INT NOT NULL DEFAULT 0,
+    [LineTime] DATETIME NULL,
+    [CompCompliesFlag] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [CompliesFlag] INT NOT NULL DEFAULT 0,
+    [RuleID] INT NOT NULL DEFAULT 0,
+    [BreakLength] FLOAT NOT NULL DEFAULT 0,
+    [Location] NVARCHAR(255) NULL,
+    [BreakTypeID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [BreachTime] DATETIME NULL
+)
+GO
+-- Question sets drivers answer on devices, and the answers.
+CREATE TABLE [TMS_Question] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Question] NVARCHAR(255) NULL,
+    [ExpectedAnswer] NVARCHAR(255) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [AnswerRequiredFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectPrompt] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_QuestionSet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_QuestionSetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_QAAnswer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [Latitude] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Longitude] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [TripPlanID] INT NOT NULL DEFAULT 0,
+    [AnswerTime] DATETIME NULL,
+    [SignatureImage] VARBINARY(MAX) NULL,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_QAAnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QAAnswerID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineNo] INT NOT NULL DEFAULT 0,
+    [SpawnedFromQuestionID] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [Question] NVARCHAR(255) NULL,
+    [AnswerType] INT NOT NULL DEFAULT 0,
+    [AnswerText] NVARCHAR(255) NULL,
+    [AnswerNumber] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- Time sheet batches and time card updates (shared with manufacturing).
+CREATE TABLE [FML_TSBatchLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [CurrentUserID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_TSTimeCardUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL,
+    [TimeCardsUpdatedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_TSTimeCardUpdateDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_TSTimeCardUpdateID] INT NOT NULL DEFAULT 0,
+    [MFG_TimeCardID] INT NOT NULL DEFAULT 0,
+    [HoursAdded] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Trigger queues: consignment and manifest line changes waiting to be sent on.
+CREATE TABLE [TriggerQueue_Consignment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TriggerQueueID] INT NOT NULL DEFAULT 0,
+    [CompletedFlag] INT NOT NULL DEFAULT 0,
+    [CompletedDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [TriggerQueue_ManifestLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TriggerQueueID] INT NOT NULL DEFAULT 0,
+    [ManifestLineID] INT NOT NULL DEFAULT 0,
+    [CompletedFlag] INT NOT NULL DEFAULT 0,
+    [CompletedDateTime] DATETIME NULL,
+    [ConsolidationGUID] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TriggerQueue_ManifestLines_Consolidated] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ManifestType] INT NOT NULL DEFAULT 0,
+    [ItemsAffected] NVARCHAR(255) NULL,
+    [NewStatusID] INT NOT NULL DEFAULT 0,
+    [StatusChangedDateTime] DATETIME NULL,
+    [CompletedFlag] INT NOT NULL DEFAULT 0,
+    [CompletedDateTime] DATETIME NULL,
+    [ConsolidationGUID] NVARCHAR(255) NULL,
+    [NewStatus] INT NOT NULL DEFAULT 0
+)
+GO
+-- WELNEVIK registers: files of consignments sent, with their detail lines.
+CREATE TABLE [WELNEVIKRegisterHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WELNEVIK_File] NVARCHAR(255) NULL,
+    [WELNEVIK_Filename] NVARCHAR(255) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [RegisterNo] NVARCHAR(255) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [DateFrom] DATETIME NULL,
+    [DateTo] DATETIME NULL,
+    [TotalAmount] FLOAT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [WELNEVIKRegisterDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WELNEVIKRegisterHeaderID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The report designer (DWZ): builders with their views and fields, reports with columns and criteria, forms and overrides, views.
+CREATE TABLE [DWZ_Builder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [UseManualSQLString] INT NOT NULL DEFAULT 0,
+    [ManualSQLString] NVARCHAR(MAX) NULL,
+    [dxFilterString] NVARCHAR(MAX) NULL,
+    [sqlFilterString] NVARCHAR(MAX) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Builder_View] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [DWZBuilderID] INT NOT NULL DEFAULT 0,
+    [ViewAlias] NVARCHAR(255) NULL,
+    [ViewOrder] INT NOT NULL DEFAULT 0,
+    [JoinType] INT NOT NULL DEFAULT 0,
+    [JoinToViewID] INT NOT NULL DEFAULT 0,
+    [JoinToField] NVARCHAR(255) NULL,
+    [JoinFromField] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [DWZ_Builder_Field] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DWZBuilderID] INT NOT NULL DEFAULT 0,
+    [DWZBuilderViewID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [FieldAlias] NVARCHAR(255) NULL,
+    [IncludeInSearch] INT NOT NULL DEFAULT 0,
+    [AdvancedSearchType] INT NOT NULL DEFAULT 0,
+    [TotalPerPage] INT NOT NULL DEFAULT 0,
+    [DefaultSearch] INT NOT NULL DEFAULT 0,
+    [SupressInReport] INT NOT NULL DEFAULT 0,
+    [FieldOrder] INT NOT NULL DEFAULT 0,
+    [SortBy] INT NOT NULL DEFAULT 0,
+    [SortAscending] INT NOT NULL DEFAULT 0,
+    [SortOrder] INT NOT NULL DEFAULT 0,
+    [Width] INT NOT NULL DEFAULT 0,
+    [SqlDataType] INT NOT NULL DEFAULT 0,
+    [IsVirtual] INT NOT NULL DEFAULT 0,
+    [VirtualString] NVARCHAR(255) NULL,
+    [DisplayFormat] NVARCHAR(255) NULL,
+    [TotalFunction] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Report] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DWZBuilderID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [OperatorType] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [ExportHTML] INT NOT NULL DEFAULT 0,
+    [ExportPDF] INT NOT NULL DEFAULT 0,
+    [ExportTXT] INT NOT NULL DEFAULT 0,
+    [ExportXLSX] INT NOT NULL DEFAULT 0,
+    [ExportFilePath] NVARCHAR(255) NULL,
+    [ExportFileName] NVARCHAR(255) NULL,
+    [ExportTXTFieldSeperator] NVARCHAR(255) NULL,
+    [ExportFileExtension] NVARCHAR(255) NULL,
+    [ExportTXTFileIncludesHeaders] INT NOT NULL DEFAULT 0,
+    [AutoRowHeight] INT NOT NULL DEFAULT 0,
+    [FitColumnsToWindow] INT NOT NULL DEFAULT 0,
+    [ShowGroupFooters] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Report_Column] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DWZReportID] INT NOT NULL DEFAULT 0,
+    [ColumnName] NVARCHAR(255) NULL,
+    [AbsoluteIndex] INT NOT NULL DEFAULT 0,
+    [VisibleIndex] INT NOT NULL DEFAULT 0,
+    [ColumnTypeName] NVARCHAR(255) NULL,
+    [FormatString] NVARCHAR(255) NULL,
+    [GroupIndex] INT NOT NULL DEFAULT 0,
+    [HeaderDisplayFormat] NVARCHAR(255) NULL,
+    [HeaderSummaryType] INT NOT NULL DEFAULT 0,
+    [HeaderFormat] NVARCHAR(255) NULL,
+    [FooterName] NVARCHAR(255) NULL,
+    [FooterSummaryType] INT NOT NULL DEFAULT 0,
+    [FooterFormat] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [ColumnWidth] INT NOT NULL DEFAULT 0,
+    [ColumnSummaryType] INT NOT NULL DEFAULT 0,
+    [ColumnSummaryFormat] NVARCHAR(255) NULL,
+    [Sortorder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Report_Criteria] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DWZReportID] INT NOT NULL DEFAULT 0,
+    [IsMainCriteria] INT NOT NULL DEFAULT 0,
+    [FieldAlias] NVARCHAR(255) NULL,
+    [SearchTypeEnum] INT NOT NULL DEFAULT 0,
+    [SearchString] NVARCHAR(255) NULL,
+    [RangeFrom] NVARCHAR(255) NULL,
+    [RangeTo] NVARCHAR(255) NULL,
+    [UseFromDate] INT NOT NULL DEFAULT 0,
+    [DateFrom] DATETIME NULL,
+    [UseToDate] INT NOT NULL DEFAULT 0,
+    [DateTo] DATETIME NULL,
+    [SqlDataType] INT NOT NULL DEFAULT 0,
+    [AdvancedSearchType] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Form] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReportItemID] INT NOT NULL DEFAULT 0,
+    [DWZBuilderID] INT NOT NULL DEFAULT 0,
+    [DWZReportID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [DataSourceTypeID] INT NOT NULL DEFAULT 0,
+    [DataSourceName] NVARCHAR(255) NULL,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DesignFilterString] NVARCHAR(MAX) NULL,
+    [DesignPreviewRows] INT NOT NULL DEFAULT 0,
+    [NextFormID] INT NOT NULL DEFAULT 0,
+    [ReportLayout] VARBINARY(MAX) NULL
+)
+GO
+CREATE TABLE [DWZ_FormsOverride] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReportItemID] INT NOT NULL DEFAULT 0,
+    [OverrideID] INT NOT NULL DEFAULT 0,
+    [RefTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [DWZFormID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_View] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SQL_Statement] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [DateEntered] DATETIME NULL
+)
+GO
 -- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====
 -- (issue 14 writes here)
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
