@@ -6486,6 +6486,83 @@ CREATE TABLE [DWZ_View] (
     [DateEntered] DATETIME NULL
 )
 GO
+-- The company's own details that documents print (shared with services).
+CREATE TABLE [CompanyInfo] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ABN] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [TradingName] NVARCHAR(255) NULL,
+    [PostalAddressID] INT NOT NULL DEFAULT 0,
+    [PostalContact] NVARCHAR(255) NULL,
+    [OperationAddressID] INT NOT NULL DEFAULT 0,
+    [OperationContact] NVARCHAR(255) NULL,
+    [TelephoneNo] NVARCHAR(255) NULL,
+    [FaxNo] NVARCHAR(255) NULL,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [GSTTypeID] INT NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [WebAddress] NVARCHAR(255) NULL,
+    [OperCurrencyID] INT NOT NULL DEFAULT 0,
+    [CompBranch] NVARCHAR(255) NULL
+)
+GO
+-- Bank accounts and their translations (shared with finance).
+CREATE TABLE [FMS_BankAccount] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BankID] INT NOT NULL DEFAULT 0,
+    [BSBNo] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [ElecDepositNo] NVARCHAR(255) NULL,
+    [CardTypeID] INT NOT NULL DEFAULT 0,
+    [ExpDate] DATETIME NULL,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [ChequeNumber] INT NOT NULL DEFAULT 0,
+    [ChequeNoLength] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_BankAccount_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BSBNo] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+-- An invoice line's sub-lines: a consignment's charges as its invoice prints them (shared with finance).
+CREATE TABLE [FMS_InvoiceSublines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [NumField1] FLOAT NOT NULL DEFAULT 0,
+    [NumField2] FLOAT NOT NULL DEFAULT 0,
+    [NumField3] FLOAT NOT NULL DEFAULT 0,
+    [NumField4] FLOAT NOT NULL DEFAULT 0,
+    [NumField5] FLOAT NOT NULL DEFAULT 0,
+    [NumField6] FLOAT NOT NULL DEFAULT 0,
+    [NumField7] FLOAT NOT NULL DEFAULT 0,
+    [DocumentLineID] FLOAT NOT NULL DEFAULT 0
+)
+GO
 -- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====
 -- (issue 14 writes here)
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====

@@ -1,0 +1,185 @@
+''' <summary>Transport consignments' parts: extra charges, credits, pickup requests, pre-deliveries, web batches and scan files, on the stand-in database.</summary>
+Public Class ConsignmentTests
+
+    ''' <summary>A consignment row with its number; returns its ID.</summary>
+    Private Shared Function SeedConsignment(ByVal typConnection As clsConnectionVars, ByVal sNumber As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES (@Number)", New Hashtable From {{"@Number", sNumber}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    <Fact>
+    Public Sub TransportModeAddsItsExtraChargeThatIsReadBackWithTheConsignment()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typRail As New cls_ExtraCharge With {.Code = "RAIL", .Description = "Rail surcharge", .GLAccountID = 41, .ApplyFuelLevy = DBConnector.YesNoType.Yes}
+        Assert.True(clsExtraCharge.InsertExtraCharge(typRail, typConnection))
+        ' A TRANSPORT_MODE parameter names its extra charge in NumField1.
+        Dim lRailModeID As Long = TestDatabase.AddParam(typConnection, "TRANSPORT_MODE", "RAIL", typRail.ID)
+        Dim typConsignment As New cls_TMS_Consignment With {.ExtraChargeLines = {}}
+        clsConsignment.PopulateTransportMode(typConsignment, lRailModeID, typConnection)
+
+        Assert.True(clsConsignment.AddTransportExtraCharge(typConsignment, typConnection))
+        Dim typLine As cls_TMS_ConsignmentExtraCharges = Assert.Single(typConsignment.ExtraChargeLines)
+        Assert.Equal(typRail.ID, typLine.ChargeID)
+        Assert.Equal("Rail surcharge", typLine.Description)
+        Assert.Equal(41L, typLine.GLAccountID)
+
+        typConsignment.ID = SeedConsignment(typConnection, "CN000001")
+        Assert.True(clsConsignmentExtraCharge.SaveConsignmentExtraChargeLines(typConsignment, typConnection))
+        Dim typRead As New cls_TMS_Consignment With {.ID = typConsignment.ID}
+        Dim dtsCharges As DataSet = clsConsignmentExtraCharge.GetConsignmentExtraCharges(typRead, typConnection)
+
+        Assert.Equal("RAIL", Assert.Single(dtsCharges.Tables(0).Rows.Cast(Of DataRow)())("Code"))
+        Assert.Equal("RAIL", Assert.Single(typRead.ExtraChargeLines)._ChargeCode)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.ExtraChargeLines(0)._ApplyFuelLevy)
+        Assert.Equal("Rail surcharge", clsExtraCharge.GetExtraCharge(typRail.ID, typConnection).Description)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The invoice layout's sections (INVOICE_PRINTING_FORMAT: TextField4 the section, NumField1 its height) and the number words.</summary>
+    Private Shared Sub SeedInvoiceLayout(ByVal typConnection As clsConnectionVars)
+        Dim colSections As New Dictionary(Of String, String) From {
+            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Tax invoice %InvoiceNo%</LABEL></HEADER>"},
+            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%ConsignmentNo%</LABEL>"},
+            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
+            {"DocumentFooter", "<FOOTER HEIGHT=""10""><LABEL X=""10"" Y=""2"" WIDTH=""150"" HEIGHT=""6"">%TotalAmountWords%</LABEL></FOOTER></REPORT>"}}
+        For Each kvp In colSections
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', @Code, @Code, @Section, 10, GETDATE())", New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}}))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentInvoicePrintsToPdf()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        SeedInvoiceLayout(typConnection)
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
+        Dim lConsignmentID As Long = typConsignment.ID
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/10/2026#}
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1, .Notes = "Freight", .NumField1 = lConsignmentID}}
+        typInvoice.InvoiceDistributions = {}
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+
+        Assert.True(clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoiceToPDF(typInvoice.ID, sFolder, "INV0001.pdf", typConnection))
+
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.True(File.Exists(sFolder & "INV0001.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CreditIsNumberedAndReadBackWithItsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT_CREDIT", "TMS_CNCredit", "ConsignCreditNo", "CC")
+        Dim typCharge As New cls_ExtraCharge With {.Code = "FREIGHT", .Description = "Freight", .GLAccountID = 41}
+        Assert.True(clsExtraCharge.InsertExtraCharge(typCharge, typConnection))
+        Dim lConsignmentID As Long = SeedConsignment(typConnection, "CN000001")
+        Dim typCredit As New cls_TMS_CNCredit With {.CreditDate = #3/10/2026#, .ConsignmentID = lConsignmentID, .SubTotal = 20, .Tax = 2, .Total = 22, .Notes = "Late delivery"}
+        typCredit.CreditLines = {New cls_TMS_CNCreditLine With {.ConsignmentID = lConsignmentID, .ChargeTypeID = typCharge.ID, .ChargeQuantity = 1, .ChargeRate = 20, .LineTotal = 20, .Tax = 2}}
+
+        Assert.Equal("CC0001", clsCNCredit.InsertTMS_CNCredit(typCredit, typConnection))
+        Dim typRead As cls_TMS_CNCredit = clsCNCredit.GetTMS_CNCredit(typCredit.ID, typConnection, True)
+
+        ' A credit saved without a reference takes its number as the reference.
+        Assert.Equal("CC0001", typRead.Reference)
+        Assert.Equal("Late delivery", typRead.Notes)
+        Assert.Equal(22D, typRead.Total)
+        Dim typLine As cls_TMS_CNCreditLine = Assert.Single(typRead.CreditLines)
+        Assert.Equal(20.0, typLine.LineTotal)
+        Assert.Equal(41L, typLine._GLAccountID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PickupRequestIsNumberedSavedWithItsLinesAndMovesStatus()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, "CN_PICKUP_REQUEST", "TMS_CNPickupRequest", "Consignment_Number", "PR")
+        ' CN_PICKUP_REQ_STATUS rows carry the status's number in NumField1 (the enum names none of them).
+        Dim eBooked As ePickupRequestStatus = CType(1, ePickupRequestStatus)
+        Dim lBookedID As Long = TestDatabase.AddParam(typConnection, "CN_PICKUP_REQ_STATUS", "BOOKED", eBooked)
+        Dim clsRequests As New clsCNPickupRequest(typConnection)
+        Dim typRequest As New cls_TMS_Consignment With {.Consignment_Date = #3/10/2026#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .PickupDate = #3/11/2026#}
+        typRequest.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
+        typRequest.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}
+        typRequest.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 3, .Weight = 45}}
+
+        Assert.True(clsRequests.InsertTMS_CNPickupRequest(typRequest))
+        Assert.Equal("PR0001", typRequest.Consignment_Number)
+        Assert.True(clsRequests.UpdatePickupRequestStatus(typRequest.ID, eBooked))
+        Dim typRead As cls_TMS_Consignment = clsRequests.GetTMS_CNPickupRequest(typRequest.ID)
+
+        Assert.Equal("Bolt Traders", typRead.ReceiverName)
+        Assert.Equal("Shelbyville", typRead.ReceiverAddress.Suburb)
+        Assert.Equal(lBookedID, typRead.PhysicalStatusID)
+        Dim typLine As cls_TMS_ConsignmentLine = Assert.Single(New clsCNPickupRequestLine(typConnection).GetConsignmentLines(typRequest.ID))
+        Assert.Equal("Cartons", typLine.Description)
+        Assert.Equal(45D, typLine.Weight)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmedPreDeliveryBooksTheConsignmentIn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' PREDELIVERY_CONFIRM_RESULT: 1 books the consignment in, 9 rejects it.
+        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", 1)
+        TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "REJECTED", 9)
+        Dim lConsignmentID As Long = SeedConsignment(typConnection, "CN000001")
+        Dim typBooking As New cls_TMS_CNPreDelivery With {.BookedWith = "Jo at the dock", .ConfirmationResultID = lConfirmedID, .BookinDate = #3/12/2026#, .DateCreated = #3/10/2026#}
+        typBooking.CNPreDeliveryLines.Add(New cls_TMS_CNPreDeliveryLine With {.ConsignmentID = lConsignmentID, .ConfirmedDeliveryDate = #3/12/2026#, .Notes = "Rear gate"})
+
+        Assert.True(clsCNPreDelivery.InsertTMS_CNPreDelivery(typBooking, typConnection))
+
+        Assert.Equal("Jo at the dock", clsCNPreDelivery.GetTMS_CNPreDelivery(typBooking.ID, typConnection).BookedWith)
+        Dim typLine As cls_TMS_CNPreDeliveryLine = clsCNPreDeliveryLine.GetTMS_CNPreDeliveryLine(" WHERE [CNPreDeliveryID] = " & typBooking.ID, typConnection)
+        Assert.Equal("Rear gate", typLine.Notes)
+        Dim rConsignment As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [PreDeliveryCompleted], [PreDeliveryBookinDate], [PreDeliveryRejected] FROM [TMS_Consignment] WHERE [ID] = " & lConsignmentID).Tables(0).Rows(0)
+        Assert.Equal(1, CInt(rConsignment("PreDeliveryCompleted")))
+        Assert.Equal(#3/12/2026#, CDate(rConsignment("PreDeliveryBookinDate")))
+        Assert.Equal(0, CInt(rConsignment("PreDeliveryRejected")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub WebBatchNumbersFollowOnAndTakeOnlyUnbatchedConsignments()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFirstID As Long = SeedConsignment(typConnection, "CN000001")
+        Dim lSecondID As Long = SeedConsignment(typConnection, "CN000002")
+
+        Assert.True(clsCNWebBatch.StampNextBatchNumber(New List(Of Long) From {lFirstID}, "WB", 5, typConnection))
+        ' The first consignment is batched already, so the next batch holds only the second.
+        Assert.True(clsCNWebBatch.StampNextBatchNumber(New List(Of Long) From {lFirstID, lSecondID}, "WB", 5, typConnection))
+
+        Assert.Equal("WB00000001", clsCNWebBatch.GetMatchingWebBatch(lFirstID, typConnection).WebBatchNumber)
+        Dim typSecond As cls_TMS_CNWebBatch = clsCNWebBatch.GetMatchingWebBatch(lSecondID, typConnection)
+        Assert.Equal("WB00000002", typSecond.WebBatchNumber)
+        Assert.Equal(5L, typSecond.CreatedByWebUserID)
+        Assert.Equal(lSecondID, Assert.Single(clsCNWebBatch.GetConsignmentsInBatch(typSecond.ID, typConnection)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SingleScanFileIsSavedWithItsLinesAndMarksItsItemsScanned()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim clsServer As New FileServerStandIn
+        typConnection.chlHandler.ServerInterface = clsServer
+        Dim lConsignmentID As Long = SeedConsignment(typConnection, "CN000001")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_CNItemDetail] ([ConsignmentID], [ItemNo], [BarCode]) VALUES (@ID, 1, 'CN000001-1')", New Hashtable From {{"@ID", lConsignmentID}}))
+        Dim lItemID As Long = typConnection.dbcConnector.Identity
+        Dim typFile As New cls_TMS_CNBarcodeScanFile With {.Filename = "scan.txt", ._SingleScan = DBConnector.YesNoType.Yes}
+        typFile.ScanFile = New SystemPublicInterface.cls_FileStructure With {.Filename = "scan.txt", .FileContent = System.Text.Encoding.ASCII.GetBytes("CN000001-1")}
+        typFile.CNBarcodeScanFileLines = New List(Of cls_TMS_CNBarcodeScanFileLines) From {New cls_TMS_CNBarcodeScanFileLines With {.CNItemDetailID = lItemID, .Barcode = "CN000001-1", .Scanned = DBConnector.YesNoType.Yes}}
+
+        Assert.True(clsCNBarcodeScanFile.InsertCNBarcodeScanFile(typFile, typConnection))
+
+        Assert.Equal("scan.txt", clsCNBarcodeScanFile.GetCNBarcodeScanFile(typFile.ID, typConnection).Filename)
+        ' The file kept on the server takes the record's ID in front of its name.
+        Assert.Equal(typFile.ID & ".scan.txt", Assert.Single(clsServer.SavedFiles).Filename)
+        Assert.Equal("CN000001-1", clsCNBarcodeScanFileLines.GetTMS_CNBarcodeScanFileLines(" WHERE [CNBarcodeScanFileID] = " & typFile.ID, typConnection).Barcode)
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [Scanned] FROM [TMS_CNItemDetail] WHERE [ID] = " & lItemID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
