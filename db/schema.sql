@@ -4521,7 +4521,8 @@ GO
 -- [FMS_GL_Location] the GL locations (names by language in [FMS_GL_Location_ML]).
 CREATE TABLE [FMS_GL_Location] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(255) NULL
+    [Code] NVARCHAR(255) NULL,
+    [IsChildLocation] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_GL_Location_ML] (
@@ -4901,4 +4902,144 @@ GO
 -- (issue 17 writes here)
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
+-- Company information (clsCompanyInfo): the one row of the company's names, addresses ([Address]),
+-- contacts, ABN, GST type and bank account that every printout reads.
+CREATE TABLE [CompanyInfo] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [TradingName] NVARCHAR(255) NULL,
+    [PostalAddressID] INT NOT NULL DEFAULT 0,
+    [PostalContact] NVARCHAR(255) NULL,
+    [OperationAddressID] INT NOT NULL DEFAULT 0,
+    [OperationContact] NVARCHAR(255) NULL,
+    [TelephoneNo] NVARCHAR(50) NULL,
+    [FaxNo] NVARCHAR(50) NULL,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(50) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [GSTTypeID] INT NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [WebAddress] NVARCHAR(255) NULL,
+    [OperCurrencyID] INT NOT NULL DEFAULT 0,
+    [CompBranch] NVARCHAR(50) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Group companies: the parent company's database (clsCompanyParent) and each child company's
+-- database with its GL location (clsCompanyChild).
+CREATE TABLE [CompanyParent] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CompanyCode] NVARCHAR(50) NULL,
+    [IPAddress] NVARCHAR(255) NULL,
+    [PortNumber] INT NOT NULL DEFAULT 0,
+    [DatabaseName] NVARCHAR(255) NULL,
+    [UserName] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [CompanyChild] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CompanyCode] NVARCHAR(50) NULL,
+    [IPAddress] NVARCHAR(255) NULL,
+    [PortNumber] INT NOT NULL DEFAULT 0,
+    [DatabaseName] NVARCHAR(255) NULL,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Username] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL
+)
+GO
+-- Bank accounts (clsBankAccount), read by the company information and its printouts; text by language in _ML. -- shared with finance
+CREATE TABLE [FMS_BankAccount] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BankID] INT NOT NULL DEFAULT 0,
+    [BSBNo] NVARCHAR(20) NULL,
+    [AccountNo] NVARCHAR(50) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [ElecDepositNo] NVARCHAR(50) NULL,
+    [CardTypeID] INT NOT NULL DEFAULT 0,
+    [ExpDate] DATETIME NULL,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [ChequeNumber] INT NOT NULL DEFAULT 0,
+    [ChequeNoLength] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [FMS_BankAccount_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BSBNo] NVARCHAR(20) NULL,
+    [AccountNo] NVARCHAR(50) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+-- Folders where documents are kept (clsDirectoryConfig): one row a DIRECTORY_TYPE parameter, whose
+-- NumField1 holds eDirectoryType.
+CREATE TABLE [DirectoryConfig] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DirectoryTypeID] INT NOT NULL DEFAULT 0,
+    [DirectoryPath] NVARCHAR(500) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('DIRECTORY_TYPE', 'DOCUMENT_TEMPLATE', 'Document templates', 1),
+    ('DIRECTORY_TYPE', 'DOCUMENT_MASTER', 'Documents', 2), ('DIRECTORY_TYPE', 'DRIVER_DOCUMENTS', 'Driver documents', 3),
+    ('DIRECTORY_TYPE', 'EMAIL_TEMPLATE', 'E-mail templates', 4), ('DIRECTORY_TYPE', 'CN_INVOICE_DOCUMENT', 'Consignment invoice documents', 5),
+    ('DIRECTORY_TYPE', 'CN_SCAN_FILE', 'Consignment scan files', 6), ('DIRECTORY_TYPE', 'DOCUMENT_STORAGE', 'Document storage', 7),
+    ('DIRECTORY_TYPE', 'CN_BARCODE_SCAN_FILE', 'Consignment barcode scan files', 8), ('DIRECTORY_TYPE', 'SERVICE_JOB_FILE', 'Service job files', 9),
+    ('DIRECTORY_TYPE', 'ISSUE_DOCUMENT', 'Issue documents', 10), ('DIRECTORY_TYPE', 'TMS_XML_FILE', 'Generated transport XML files', 11),
+    ('DIRECTORY_TYPE', 'CO_CONFIRMATION_FILE', 'Customer order confirmation files', 12), ('DIRECTORY_TYPE', 'REMOTE_SUPPORT', 'Remote support', 13),
+    ('DIRECTORY_TYPE', 'AUTO_TASK_IMPORTED', 'Files imported by automatic tasks', 14), ('DIRECTORY_TYPE', 'CONSIGNMENT_PHOTO', 'Consignment photos', 15)
+GO
+-- Languages (clsLanguage): the base tables hold the default language; RTL = 1 for right-to-left.
+CREATE TABLE [Language] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(20) NOT NULL DEFAULT '',
+    [Description] NVARCHAR(100) NOT NULL DEFAULT '',
+    [CultureInfoName] NVARCHAR(20) NOT NULL DEFAULT '',
+    [RTL] INT NOT NULL DEFAULT 0
+)
+GO
+INSERT INTO [Language] ([Code], [Description], [CultureInfoName], [RTL]) VALUES ('EN', 'English', 'en-AU', 0)
+GO
+-- Who created, saved or verified a record (clsUserUpdateLog): ReferenceTypeID names the kind of
+-- record, UserUpdateTypeID holds eUserUpdateType.
+CREATE TABLE [UserUpdateLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceSubID] INT NOT NULL DEFAULT 0,
+    [UserUpdateTypeID] INT NOT NULL DEFAULT 0,
+    [UpdateDate] DATETIME NULL,
+    [UpdateUserID] INT NOT NULL DEFAULT 0
+)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('USER_UPDATE_LOG_TYPE', 'CREATED', 'Created', 5),
+    ('USER_UPDATE_LOG_TYPE', 'SAVED', 'Saved', 10), ('USER_UPDATE_LOG_TYPE', 'SUPERVISOR', 'Supervisor saved', 20),
+    ('USER_UPDATE_LOG_TYPE', 'SECOND_SUPER', 'Second supervisor verification', 30), ('USER_UPDATE_LOG_TYPE', 'SIGNATURE', 'Signature image', 50)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('USER_UPDATE_LOG_REF_TYPE', 'FML_QA_ANSWERS', 'QA answers', 10),
+    ('USER_UPDATE_LOG_REF_TYPE', 'FML_QA_ANSWERS_LINE', 'QA answer lines', 11), ('USER_UPDATE_LOG_REF_TYPE', 'FML_QC_INTERVAL', 'QC interval records', 20),
+    ('USER_UPDATE_LOG_REF_TYPE', 'FML_QC_INTERVAL_LINE', 'QC interval record lines', 21), ('USER_UPDATE_LOG_REF_TYPE', 'FML_QC_CHECKPOINT', 'QC interval checkpoints', 22),
+    ('USER_UPDATE_LOG_REF_TYPE', 'FML_POSITIVE_RELEASE', 'Positive releases', 30), ('USER_UPDATE_LOG_REF_TYPE', 'TMS_QA_ANSWERS', 'Transport QA answers', 40),
+    ('USER_UPDATE_LOG_REF_TYPE', 'TMS_QA_ANSWERS_LINE', 'Transport QA answer lines', 41), ('USER_UPDATE_LOG_REF_TYPE', 'ADT_QA_ANSWERS_LINE', 'Audit QA answer lines', 51)
+GO
 -- ==== End of the schema ====

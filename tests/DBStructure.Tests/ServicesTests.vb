@@ -5,7 +5,7 @@
 Public Class ServicesTests
 
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so no test calls the geocoder.</summary>
-    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+    Friend Shared Function ConnectWithoutGeocoding() As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
         Dim colParameters As New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}
