@@ -75,6 +75,8 @@ CREATE TABLE [ClientPreferences] (
     [GroupNameID] INT NOT NULL,
     [FieldName] NVARCHAR(100) NOT NULL,
     [DefaultID] INT NULL,
+    [DefaultCode] NVARCHAR(100) NULL,
+    [DefaultDesc] NVARCHAR(255) NULL,
     [Hide] INT NULL,
     [Mandatory] INT NULL,
     [LastUpdated] DATETIME NULL
@@ -598,7 +600,17 @@ GO
 CREATE TABLE [Images] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Name] NVARCHAR(255) NULL,
-    [ImageContent] VARBINARY(MAX) NULL
+    [ImageContent] VARBINARY(MAX) NULL,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Size] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Filename] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [ReleaseTypeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL
 )
 GO
 -- Sales orders (clsSalesOrder): the header of each order; its number comes from the AUTO_NUMBER
@@ -999,7 +1011,11 @@ CREATE TABLE [TaskSchedule] (
     [RunNow] INT NOT NULL DEFAULT 0,
     [MaxRunTimeSeconds] INT NOT NULL DEFAULT 0,
     [AbortNow] INT NOT NULL DEFAULT 0,
-    [MaxInstances] INT NOT NULL DEFAULT 1
+    [MaxInstances] INT NOT NULL DEFAULT 1,
+    [DateLastRun] DATETIME NULL,
+    [DateLastRunCompleted] DATETIME NULL,
+    [DateLastRunSkipped] DATETIME NULL,
+    [RunNowRequested] DATETIME NULL
 )
 GO
 CREATE TABLE [TaskScheduleDayTime] (
@@ -1615,7 +1631,16 @@ GO
 CREATE TABLE [SMSTemplate] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [TemplateForID] INT NOT NULL DEFAULT 0,
-    [Active] INT NOT NULL DEFAULT 1
+    [Active] INT NOT NULL DEFAULT 1,
+    [TemplateName] NVARCHAR(255) NULL,
+    [Message] NVARCHAR(MAX) NULL,
+    [ReceiverTelephoneTypeID] INT NOT NULL DEFAULT 0,
+    [SMSSetupID] INT NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL
 )
 GO
 CREATE TABLE [SMSLog] (
@@ -1627,7 +1652,10 @@ CREATE TABLE [SMSLog] (
     [LastUpdated] DATETIME NULL,
     [LastUserID] INT NOT NULL DEFAULT 0,
     [CreateByID] INT NOT NULL DEFAULT 0,
-    [CreateDate] DATETIME NULL
+    [CreateDate] DATETIME NULL,
+    [DocumentID_2] INT NOT NULL DEFAULT 0,
+    [Message] NVARCHAR(MAX) NULL,
+    [ErrorMessage] NVARCHAR(MAX) NULL
 )
 GO
 -- GL journals: a header (numbered by the AUTO_NUMBER parameters PRE_JOURNAL for its folio and
@@ -5041,5 +5069,892 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('USER_
     ('USER_UPDATE_LOG_REF_TYPE', 'FML_QC_INTERVAL_LINE', 'QC interval record lines', 21), ('USER_UPDATE_LOG_REF_TYPE', 'FML_QC_CHECKPOINT', 'QC interval checkpoints', 22),
     ('USER_UPDATE_LOG_REF_TYPE', 'FML_POSITIVE_RELEASE', 'Positive releases', 30), ('USER_UPDATE_LOG_REF_TYPE', 'TMS_QA_ANSWERS', 'Transport QA answers', 40),
     ('USER_UPDATE_LOG_REF_TYPE', 'TMS_QA_ANSWERS_LINE', 'Transport QA answer lines', 41), ('USER_UPDATE_LOG_REF_TYPE', 'ADT_QA_ANSWERS_LINE', 'Audit QA answer lines', 51)
+GO
+-- Address corrections (clsAddressCorrection): a rule that replaces an entered name and address with its fixed form.
+CREATE TABLE [AddressCorrection] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Address] NVARCHAR(255) NULL,
+    [Suburb] NVARCHAR(255) NULL,
+    [PostCode] NVARCHAR(255) NULL,
+    [StateCode] NVARCHAR(255) NULL,
+    [CountryCode] NVARCHAR(255) NULL,
+    [NameFix] NVARCHAR(255) NULL,
+    [AddressFix] NVARCHAR(255) NULL,
+    [SuburbFix] NVARCHAR(255) NULL,
+    [PostCodeFix] NVARCHAR(255) NULL,
+    [StateIDFix] INT NOT NULL DEFAULT 0,
+    [CountryIDFix] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- The audit log's standard messages (clsAuditLog_StandardMessage), by source, action and old/new value.
+CREATE TABLE [AuditLog_StandardMessage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SourceEnum] INT NOT NULL DEFAULT 0,
+    [ActionEnum] INT NOT NULL DEFAULT 0,
+    [OldValue] NVARCHAR(255) NULL,
+    [NewValue] NVARCHAR(255) NULL,
+    [DefaultDescription] NVARCHAR(MAX) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Barcode scans logged by the handheld (clsBarcodeScanLog) against a manifest, depot and item line.
+CREATE TABLE [BarcodeScanLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Barcode] NVARCHAR(255) NULL,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ScanDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [ScanActionID] INT NOT NULL DEFAULT 0,
+    [ManifestQueueID] INT NOT NULL DEFAULT 0,
+    [DepotDockLocationID] INT NOT NULL DEFAULT 0,
+    [ScanQuantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CNItemLineID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Commands sent to devices on a serial port (clsComPortCommands), with the port's settings.
+CREATE TABLE [ComPortCommands] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [ComPort] NVARCHAR(255) NULL,
+    [BaudRate] NVARCHAR(255) NULL,
+    [Databits] NVARCHAR(MAX) NULL,
+    [Parity] NVARCHAR(255) NULL,
+    [StopBits] NVARCHAR(255) NULL,
+    [BufferSize] INT NOT NULL DEFAULT 0,
+    [ComMessage] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Created] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- CRM categories (clsCRM_Category) and the function groups allowed to use each one.
+CREATE TABLE [CRM_Category] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [CRM_Category_FunctionGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CRM_CategoryID] INT NOT NULL DEFAULT 0,
+    [FunctionGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The saved layout of a data map's design screen (clsDataMapDesignLayout): one row an attribute of a table of the map.
+CREATE TABLE [DataMapDesignLayout] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DataMapSelectID] INT NOT NULL DEFAULT 0,
+    [TableTypeEnum] INT NOT NULL DEFAULT 0,
+    [TableName] NVARCHAR(255) NULL,
+    [Attribute] NVARCHAR(255) NULL,
+    [Value] NVARCHAR(255) NULL
+)
+GO
+-- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name.
+CREATE TABLE [DG_UNIDInfo] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UNIDText] NVARCHAR(MAX) NULL,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGClassText] NVARCHAR(MAX) NULL,
+    [DGProperShippingDescription] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Documents: files attached to support notes, CRM notes (DocumentMaster), other records (DocumentFile, DocumentStorage by DOC_STORAGE_REF_TYPE and DOCUMENT_STORAGE_CATEGORY), and the product documentation (clsDocumentation).
+CREATE TABLE [Document_Support_Note] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNoteID] INT NOT NULL DEFAULT 0,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [DocumentPath] NVARCHAR(255) NULL,
+    [DocumentName] NVARCHAR(255) NULL,
+    [CreateDate] DATETIME NULL
+)
+GO
+CREATE TABLE [DocumentMaster] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CRMNoteID] INT NOT NULL DEFAULT 0,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [GroupID] INT NOT NULL DEFAULT 0,
+    [DocumentPath] NVARCHAR(255) NULL,
+    [DocumentName] NVARCHAR(255) NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL
+)
+GO
+CREATE TABLE [DocumentFile] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [LocalName] NVARCHAR(255) NULL,
+    [NameOnServer] NVARCHAR(255) NULL,
+    [DocumentFileType] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [SavedDate] DATETIME NULL,
+    [Version] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DocumentStorage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [Filename] NVARCHAR(500) NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [Documentation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocumentationNo] NVARCHAR(255) NULL,
+    [DocumentationType] INT NOT NULL DEFAULT 0,
+    [InternalUse] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [Documentation] NVARCHAR(255) NULL,
+    [ModuleID] INT NOT NULL DEFAULT 0,
+    [VersionStart] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [VersionEnd] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Status] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+-- Data transfer jobs (clsDT_Job): a job's steps (DT_Action, run in SequenceNo order); Action holds EnumActionType and TransferType EnumTransferType, named by the Enum column of DT_ActionType and DT_TransferType.
+CREATE TABLE [DT_Job] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [DT_Action] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Action] INT NOT NULL DEFAULT 0,
+    [SourceDirectory] NVARCHAR(255) NULL,
+    [SourceFile] NVARCHAR(255) NULL,
+    [TargetDirectory] NVARCHAR(255) NULL,
+    [TargetFile] NVARCHAR(255) NULL,
+    [SequenceNo] INT NOT NULL DEFAULT 0,
+    [IPAddress] NVARCHAR(255) NULL,
+    [PortNo] INT NOT NULL DEFAULT 0,
+    [UseSSLEncryption] INT NOT NULL DEFAULT 0,
+    [Username] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL,
+    [TransferType] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DT_ActionType] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Description] NVARCHAR(MAX) NULL,
+    [Enum] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [DT_TransferType] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Enum] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+INSERT INTO [DT_ActionType] ([Code], [Description], [Enum], [Active]) VALUES ('FTP_UPLOAD', 'FTP Upload', 1, 1),
+    ('FTP_DOWNLOAD', 'FTP Download', 2, 1),
+    ('FTP_FILE_DELETE', 'FTP File Delete', 3, 1),
+    ('EMAIL_GETEMAIL', 'Email GetEmail', 4, 1),
+    ('EMAIL_SENDEMAIL', 'Email SendEmail', 5, 1),
+    ('FILE_ZIP', 'File Zip', 6, 1),
+    ('FILE_UNZIP', 'File Unzip', 7, 1),
+    ('FILE_COPY', 'File Copy', 8, 1),
+    ('FILE_MOVE', 'File Move', 9, 1),
+    ('FILE_DELETE', 'File Delete', 10, 1),
+    ('FOLDER_CREATE', 'Folder Create', 11, 1),
+    ('FOLDER_DELETE', 'Folder Delete', 12, 1),
+    ('WEBSERVICES_POST', 'WebServices Post', 13, 1),
+    ('WEBSERVICES_GET', 'WebServices Get', 14, 1),
+    ('FTP_FOLDER_DELETE', 'FTP Folder Delete', 15, 1),
+    ('FTP_FILE_MOVE', 'FTP File Move', 16, 1),
+    ('FTP_FOLDER_MOVE', 'FTP Folder Move', 17, 1),
+    ('FTP_FOLDER_CREATE', 'FTP Folder Create', 18, 1),
+    ('FILE_EXECUTE', 'File Execute', 19, 1),
+    ('EMAIL_EXTRACTATTACHMENT', 'Email ExtractAttachment', 20, 1),
+    ('FTP_DOWNLOAD_AND_REMOVE', 'FTP Download and Remove', 21, 1),
+    ('FTP_UPLOAD_AND_SAVE', 'FTP Upload and Save', 22, 1)
+GO
+INSERT INTO [DT_TransferType] ([Code], [Description], [Enum], [Active]) VALUES ('LOCAL_PC', 'Local PC', 0, 1),
+    ('FTP', 'FTP', 1, 1),
+    ('WINDOWSNETWORK', 'WindowsNetwork', 2, 1),
+    ('EMAIL', 'Email', 3, 1),
+    ('WEBSERVICES', 'WebServices', 4, 1),
+    ('DROPBOX', 'Dropbox', 5, 1),
+    ('GOOGLEDRIVE', 'GoogleDrive', 6, 1)
+GO
+-- The e-mail queue's addresses of each line with their own status, and its lines' attachments.
+CREATE TABLE [EmailLogLineAddress] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [EmailLogLineID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [EmailLogLinesAttachment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmaiLlogLinesID] INT NOT NULL DEFAULT 0,
+    [FileName] NVARCHAR(255) NULL,
+    [FileSzie] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Attachment] VARBINARY(MAX) NULL
+)
+GO
+-- The report format a form or report prints with, by system module and report item (clsFormsReportFormat).
+CREATE TABLE [FormsReportFormat] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SystemModuleID] INT NOT NULL DEFAULT 0,
+    [ReportItemID] INT NOT NULL DEFAULT 0,
+    [UseReportFormatID] INT NOT NULL DEFAULT 0,
+    [DWZFormID] INT NOT NULL DEFAULT 0,
+    [DefaultOutputTypeID] INT NOT NULL DEFAULT 0,
+    [FormOverrideID] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Function groups (ICS_Security): a user group holds function groups, a function group holds functions.
+CREATE TABLE [FunctionGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(100) NOT NULL DEFAULT '',
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- Help text of a screen's controls (clsHelpText), the product's and the client's own.
+CREATE TABLE [HelpText] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ControlName] NVARCHAR(255) NULL,
+    [icsDefault] NVARCHAR(255) NULL,
+    [icsClientSpecific] NVARCHAR(255) NULL,
+    [CustomisedByClient] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Images stored against a record (clsImageStore) and signatures captured for a document (clsSignatureImage).
+CREATE TABLE [ImageStore] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ImageContent] VARBINARY(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SignatureImage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ImageContent] VARBINARY(MAX) NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Import mappings (clsImportMapping): a saved mapping of an import file's columns, by type and reference.
+CREATE TABLE [ImportMapping] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [MappingType] INT NOT NULL DEFAULT 0,
+    [MappingData] NVARCHAR(MAX) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Numfield1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Flagfield1] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Sign-ins (clsLoginAudit): who signed in from which machine and version, and when they signed out.
+CREATE TABLE [LoginAudit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LogoutTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [IPAddress] NVARCHAR(255) NULL,
+    [MachineName] NVARCHAR(255) NULL,
+    [LoginTime] DATETIME NULL,
+    [VersionNumber] NVARCHAR(255) NULL
+)
+GO
+-- The menu tree (clsMenuStructure): each item's parent, position, level and type.
+CREATE TABLE [MenuStructure] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [MenuName] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [SortingPosition] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastNTUserName] NVARCHAR(255) NULL,
+    [LastUpdatedID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [SuperUserOnly] INT NOT NULL DEFAULT 0,
+    [Level] INT NOT NULL DEFAULT 0,
+    [MenuItemTypeEnum] INT NOT NULL DEFAULT 0,
+    [CustomDocumentID] INT NOT NULL DEFAULT 0,
+    [CustomCreatedByID] INT NOT NULL DEFAULT 0,
+    [CustomDateCreated] DATETIME NULL,
+    [CustomUpdatedByID] INT NOT NULL DEFAULT 0,
+    [CustomDateUpdated] DATETIME NULL,
+    [SearchField1Text] NVARCHAR(MAX) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Opening times of a sender or receiver (clsOpenTimes) from a day and time to a day and time.
+CREATE TABLE [OpenTimes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Type] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [StartDayEnum] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL,
+    [StartDayID] INT NOT NULL DEFAULT 0,
+    [EndDayEnum] INT NOT NULL DEFAULT 0,
+    [EndTime] DATETIME NULL,
+    [EndDayID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(MAX) NULL,
+    [StartDayCode] NVARCHAR(255) NULL,
+    [EndDayCode] NVARCHAR(255) NULL
+)
+GO
+-- Parameter descriptions (ManageParameters): a parameter list's header and the meaning of each of its fields.
+CREATE TABLE [ParamDescHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ParamName] NVARCHAR(100) NOT NULL DEFAULT '',
+    [Description] NVARCHAR(255) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [ParamDescField] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ParamDescHeaderID] INT NOT NULL DEFAULT 0,
+    [FieldType] NVARCHAR(50) NULL,
+    [FieldCounter] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [RefParamID] INT NOT NULL DEFAULT 0,
+    [RefNonParamID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Print requests queued for the print server (clsPrintRequest), and reprints with their reason (clsRePrintAuditLog).
+CREATE TABLE [PrintRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [RequestDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [PrinterID] INT NOT NULL DEFAULT 0,
+    [PrinterAreaID] INT NOT NULL DEFAULT 0,
+    [Copies] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [RePrintAuditLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReportItem] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReprintReasonID] INT NOT NULL DEFAULT 0,
+    [ManualReason] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [AuthorisationUserID] INT NOT NULL DEFAULT 0,
+    [PrintWhen] DATETIME NULL,
+    [PrintCount] INT NOT NULL DEFAULT 0
+)
+GO
+-- Release notes (clsReleaseNote) of each change.
+CREATE TABLE [ReleaseNotes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TFSChangeSetID] INT NOT NULL DEFAULT 0,
+    [DeveloperText] NVARCHAR(MAX) NULL,
+    [ClientText] NVARCHAR(MAX) NULL,
+    [clientprefs] NVARCHAR(MAX) NULL,
+    [ChangeDate] DATETIME NULL,
+    [VersionNo] NVARCHAR(255) NULL,
+    [ModuleName] NVARCHAR(255) NULL,
+    [UserName] NVARCHAR(255) NULL,
+    [Screen] NVARCHAR(255) NULL,
+    [Bug] INT NOT NULL DEFAULT 0,
+    [QANotes] NVARCHAR(MAX) NULL,
+    [LPTaskURL] NVARCHAR(255) NULL,
+    [ICSSupportNo] NVARCHAR(255) NULL
+)
+GO
+-- Saved selections (clsSelectionHeader) and their field values (clsSelectionDetail).
+CREATE TABLE [SelectionHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProgramsReference] NVARCHAR(255) NULL,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [SelectionDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SelectionHeaderID] INT NOT NULL DEFAULT 0,
+    [ProgramsFieldName] NVARCHAR(255) NULL,
+    [FieldDescription] NVARCHAR(MAX) NULL,
+    [Value1] NVARCHAR(255) NULL,
+    [Value2] NVARCHAR(255) NULL,
+    [Value3] NVARCHAR(255) NULL,
+    [Value4] NVARCHAR(255) NULL,
+    [Value5] NVARCHAR(255) NULL,
+    [Value6] NVARCHAR(255) NULL,
+    [SelectionType] NVARCHAR(255) NULL,
+    [Value1ID] INT NOT NULL DEFAULT 0,
+    [Value2ID] INT NOT NULL DEFAULT 0,
+    [Value3ID] INT NOT NULL DEFAULT 0,
+    [Value4ID] INT NOT NULL DEFAULT 0,
+    [Value5ID] INT NOT NULL DEFAULT 0,
+    [Value6ID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- The server queue (clsServerQueue): work the server does for a document, by ReferenceTypeEnum and ActionEnum; and system messages.
+CREATE TABLE [ServerQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL,
+    [ActionEnum] INT NOT NULL DEFAULT 0,
+    [CurrentlyProcessing] INT NOT NULL DEFAULT 0,
+    [NumberAttempts] INT NOT NULL DEFAULT 0,
+    [SuspendedFlag] INT NOT NULL DEFAULT 0,
+    [LastError] NVARCHAR(MAX) NULL,
+    [PrinterAreaID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SysMessage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- The SMS log's lines: one message sent to one telephone number, with the gateway's message ID.
+CREATE TABLE [SMSLogLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LastUpdated] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ExternalMessageID] NVARCHAR(MAX) NULL,
+    [ErrorMessage] NVARCHAR(MAX) NULL,
+    [SMSLogID] INT NOT NULL DEFAULT 0,
+    [TelephoneNo] NVARCHAR(255) NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [AttemptNumber] INT NOT NULL DEFAULT 0
+)
+GO
+-- SQL triggers kept in the database (clsSQL_Triggers).
+CREATE TABLE [SQL_Triggers] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [SQL_Statement] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [DateEntered] DATETIME NULL,
+    [ReleaseFromBase] INT NOT NULL DEFAULT 0,
+    [ReleaseFromCustomerHere] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Support notes' activity periods (clsSupportActivityHistory).
+CREATE TABLE [SupportActivityHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNoteID] INT NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL,
+    [StatusChangedByID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Scheduled data syncs between databases (clsSYN_*): the databases, the jobs, their schedules, each run's log and the records it sent.
+CREATE TABLE [SYN_Database] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [DBServerAddress] NVARCHAR(255) NULL,
+    [DBServerPortNo] NVARCHAR(255) NULL,
+    [DBName] NVARCHAR(255) NULL,
+    [DBUserName] NVARCHAR(255) NULL,
+    [DBUserPassword] NVARCHAR(255) NULL,
+    [DatabaseGroupID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SYN_Job] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [DBReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [DBReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [SQLStatement] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SYN_Schedule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [FrequencyTypeID] INT NOT NULL DEFAULT 0,
+    [Frequency] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SYN_JobLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ScheduleID] INT NOT NULL DEFAULT 0,
+    [DatabaseID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [RecordCount] INT NOT NULL DEFAULT 0,
+    [Successful] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SYN_Records] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JogLogID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [SyncDateTime] DATETIME NULL
+)
+GO
+-- Sync: the fix scripts run at the sites, each sync's log, and the last GUID got and posted per class and warehouse (clsSyncLogStatus).
+CREATE TABLE [SyncFixScripts] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LastExecuted] DATETIME NULL,
+    [GUID] UNIQUEIDENTIFIER NULL,
+    [Name] NVARCHAR(255) NULL,
+    [SQLStatement] NVARCHAR(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [SyncLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SyncConfigID] INT NOT NULL DEFAULT 0,
+    [SyncDateTime] DATETIME NULL,
+    [Result] INT NOT NULL DEFAULT 0,
+    [RecordsUpdated] INT NOT NULL DEFAULT 0,
+    [Message] NVARCHAR(MAX) NULL,
+    [LastSyncDateTime] DATETIME NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [SyncLogStatus] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ClassName] NVARCHAR(255) NULL,
+    [LastGetSyncGUID] UNIQUEIDENTIFIER NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [SyncStatus] INT NOT NULL DEFAULT 0,
+    [LastPostSyncGUID] UNIQUEIDENTIFIER NULL,
+    [SyncConfigID] INT NOT NULL DEFAULT 0,
+    [SyncRequestDateTime] DATETIME NULL,
+    [LastGetSyncDateTime] DATETIME NULL,
+    [LastPostSyncDateTime] DATETIME NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- The task scheduler's automated tests (clsTaskSchedulerTestConfiguration).
+CREATE TABLE [SYS_TaskScheduleAutomatedTestConfiguration] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TestName] NVARCHAR(255) NULL,
+    [XMLSettingsFileName] NVARCHAR(255) NULL,
+    [Database] NVARCHAR(255) NULL,
+    [SchedulerInstance] NVARCHAR(255) NULL,
+    [TaskName] NVARCHAR(255) NULL,
+    [ClassName] NVARCHAR(255) NULL,
+    [InputFilePath] NVARCHAR(255) NULL,
+    [OutputFilePath] NVARCHAR(255) NULL,
+    [CompareOutputFilePath] NVARCHAR(255) NULL,
+    [ClientName] NVARCHAR(255) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Task runs (clsTaskHeader) with their exceptions, the actions queued for tasks, and the column mappings of an imported file by task and principal.
+CREATE TABLE [TaskHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TaskTypeID] INT NOT NULL DEFAULT 0,
+    [TaskScheduleID] INT NOT NULL DEFAULT 0,
+    [ProcessStart] DATETIME NULL,
+    [ProcessEnd] DATETIME NULL,
+    [FileName] NVARCHAR(255) NULL,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [Exceptions] INT NOT NULL DEFAULT 0,
+    [Warnings] INT NOT NULL DEFAULT 0,
+    [Report] NVARCHAR(255) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TaskException] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TaskHeaderID] INT NOT NULL DEFAULT 0,
+    [FileLineNo] INT NOT NULL DEFAULT 0,
+    [Exception] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TaskActions] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ActionType] INT NOT NULL DEFAULT 0,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Status] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [ProcessedDate] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [TaskColumnMappingHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ScheduledTaskID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [FileFormat] NVARCHAR(255) NULL,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TaskColumnMapping] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [HeaderID] INT NOT NULL DEFAULT 0,
+    [ColumnID] INT NOT NULL DEFAULT 0,
+    [ColumnIn] NVARCHAR(255) NULL
+)
+GO
+-- Third-party documents (invoices received from others) and their lines.
+CREATE TABLE [ThirdPartyDocument] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocumentStorageCatID] INT NOT NULL DEFAULT 0,
+    [InvoiceNumber] NVARCHAR(255) NULL,
+    [InvoiceDate] DATETIME NULL,
+    [OurDocReferenceType] INT NOT NULL DEFAULT 0,
+    [OurDocReferenceID] INT NOT NULL DEFAULT 0,
+    [OurDebtorID] INT NOT NULL DEFAULT 0,
+    [Warehouse] NVARCHAR(255) NULL,
+    [BillToAccount] NVARCHAR(255) NULL,
+    [Carrier] NVARCHAR(255) NULL,
+    [OrderNumber] NVARCHAR(255) NULL,
+    [SalesRep] NVARCHAR(255) NULL,
+    [PaymentTerms] NVARCHAR(255) NULL,
+    [DueDateText] NVARCHAR(MAX) NULL,
+    [BillToName] NVARCHAR(255) NULL,
+    [BillToAddressID] INT NOT NULL DEFAULT 0,
+    [BillToContactName] NVARCHAR(255) NULL,
+    [BillToTelephoneNo] NVARCHAR(255) NULL,
+    [DestinationName] NVARCHAR(255) NULL,
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [HeaderNote] NVARCHAR(MAX) NULL,
+    [FooterNote] NVARCHAR(MAX) NULL,
+    [CreatePDF] INT NOT NULL DEFAULT 0,
+    [LinkedToDocReference] INT NOT NULL DEFAULT 0,
+    [Currency] NVARCHAR(255) NULL,
+    [DiscountPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscountTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [DateCreated] DATETIME NULL
+)
+GO
+CREATE TABLE [ThirdPartyDocumentLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ThirdPartyDocumentID] INT NOT NULL DEFAULT 0,
+    [ProductNumber] NVARCHAR(255) NULL,
+    [ProductDescription] NVARCHAR(MAX) NULL,
+    [ProductWarehouse] NVARCHAR(255) NULL,
+    [Quantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UnitOfMeasure] NVARCHAR(255) NULL,
+    [UnitPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PriceUOM] NVARCHAR(255) NULL,
+    [DiscountPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- Users' preferences: colours and menu delay (clsUserPreferences), the printer of each report item (clsUserPrinterPreferences), and the work centres a user may work in (clsUserWorkCentre).
+CREATE TABLE [UserPreferences] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ColourString] NVARCHAR(255) NULL,
+    [MenuHoverDelay] INT NOT NULL DEFAULT 0,
+    [UseMenuHoverDelay] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [UserPrinterPreferences] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReportItemID] INT NOT NULL DEFAULT 0,
+    [Destination] INT NOT NULL DEFAULT 0,
+    [PrinterName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [UserWorkCentre] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [AllowViewJobs] INT NOT NULL DEFAULT 0,
+    [AllowCompleteJobs] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Web users of the customer portal (clsWebUser) and their password reset requests.
+CREATE TABLE [WebUser] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserName] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL,
+    [DisplayName] NVARCHAR(255) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [HidePricing] INT NOT NULL DEFAULT 0,
+    [ViewUserOwnConsignment] INT NOT NULL DEFAULT 0,
+    [ConsignPrefixID] INT NOT NULL DEFAULT 0,
+    [ReadOnlyWMS] INT NOT NULL DEFAULT 0,
+    [ReadOnlyTMS] INT NOT NULL DEFAULT 0,
+    [AllowAddressEdit] INT NOT NULL DEFAULT 0,
+    [FunctionGroupID] INT NOT NULL DEFAULT 0,
+    [FailedLoginAttempts] INT NOT NULL DEFAULT 0,
+    [ShowOnlyLinkedReceiversFlag] INT NOT NULL DEFAULT 0,
+    [ShowChildRecords] INT NOT NULL DEFAULT 0,
+    [ReadOnlyIMS] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WebUserPasswordRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [RequestID] UNIQUEIDENTIFIER NULL,
+    [RequestDateTime] DATETIME NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Widgets (clsWidget) and their lines.
+CREATE TABLE [Widget] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [WidgetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WidgetID] INT NOT NULL DEFAULT 0,
+    [Textifled1] NVARCHAR(MAX) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0
+)
+GO
+-- System notes (cls_SystemNotes) against a record, and screen texts (SysData).
+CREATE TABLE [SystemNotes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [RequiredDate] DATETIME NULL,
+    [CompletedDate] DATETIME NULL,
+    [ItemDesc] NVARCHAR(255) NULL,
+    [ItemDetail] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedByUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [SysData] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormName] NVARCHAR(255) NULL,
+    [ObjectName] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Errors logged by the programs (cls_Error), and users' saved grid layouts (clsGridLayouts, which numbers its own rows).
+CREATE TABLE [ErrorLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL,
+    [ErrorMsg] NVARCHAR(255) NULL,
+    [Source] NVARCHAR(255) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [GridLayouts] (
+    [ID] INT NOT NULL PRIMARY KEY,
+    [UniqueViewName] NVARCHAR(255) NULL,
+    [Layout] NVARCHAR(MAX) NULL,
+    [UserCode] NVARCHAR(255) NULL,
+    [Department] NVARCHAR(255) NULL,
+    [FormName] NVARCHAR(255) NULL,
+    [GridName] NVARCHAR(255) NULL
+)
 GO
 -- ==== End of the schema ====
