@@ -5957,4 +5957,10 @@ CREATE TABLE [GridLayouts] (
     [GridName] NVARCHAR(255) NULL
 )
 GO
+-- Mail-merge statements (clsMailMerge): the fields a mail template merges for a document; the
+-- EXPORT_MAILING_TYPE parameter names its statement in TextField1, and the run appends " WHERE [ID] = <document>".
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_CRM_NOTES',
+    'SELECT * FROM (SELECT N.[ID], N.[TxnNo], N.[TxnDate], N.[Contact], N.[Reference], N.[Detail], N.[FollowupDate], N.[NextDueDate], ISNULL(A.[Name], '''') AS [AssignedTo], ISNULL(M.[Name], '''') AS [Manager] FROM [CRM_Notes] N LEFT JOIN [User] A ON A.[ID] = N.[AssignedToUserID] LEFT JOIN [User] M ON M.[ID] = N.[ManagerID]) AS [CRM_Notes]',
+    'CRM note mail merge')
+GO
 -- ==== End of the schema ====

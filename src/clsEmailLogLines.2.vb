@@ -59,6 +59,6 @@ Public Class cls_EmailLogLinesAttachment
   Public FileName As String = ""
   Public FileSzie As Double
   Public Attachment As Byte() = Nothing
-  Public _Attachment_VarName As String
+  Public _Attachment_VarName As String = "?"
 
 End Class
