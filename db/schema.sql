@@ -6439,19 +6439,6 @@ CREATE TABLE [TMS_QAAnswerLine] (
     [LastUpdated] DATETIME NULL
 )
 GO
--- Time sheet batches and time card updates (shared with manufacturing).
-CREATE TABLE [FML_TSBatchLog] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [WarehouseID] INT NOT NULL DEFAULT 0,
-    [WorkCentreID] INT NOT NULL DEFAULT 0,
-    [ShiftID] INT NOT NULL DEFAULT 0,
-    [ShiftStartDate] DATETIME NULL,
-    [BatchCardID] INT NOT NULL DEFAULT 0,
-    [CurrentUserID] INT NOT NULL DEFAULT 0,
-    [StartDateTime] DATETIME NULL,
-    [EndDateTime] DATETIME NULL
-)
-GO
 CREATE TABLE [FML_TSTimeCardUpdate] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [WorkCentreID] INT NOT NULL DEFAULT 0,
@@ -6689,51 +6676,6 @@ CREATE TABLE [DWZ_View] (
     [DateEntered] DATETIME NULL
 )
 GO
--- The company's own details that documents print (shared with services).
-CREATE TABLE [CompanyInfo] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ABN] NVARCHAR(255) NULL,
-    [Name] NVARCHAR(255) NULL,
-    [TradingName] NVARCHAR(255) NULL,
-    [PostalAddressID] INT NOT NULL DEFAULT 0,
-    [PostalContact] NVARCHAR(255) NULL,
-    [OperationAddressID] INT NOT NULL DEFAULT 0,
-    [OperationContact] NVARCHAR(255) NULL,
-    [TelephoneNo] NVARCHAR(255) NULL,
-    [FaxNo] NVARCHAR(255) NULL,
-    [EmailAddress] NVARCHAR(255) NULL,
-    [LastUpdated] DATETIME NULL,
-    [UpdatedByID] INT NOT NULL DEFAULT 0,
-    [GSTTypeID] INT NOT NULL DEFAULT 0,
-    [BankAccountID] INT NOT NULL DEFAULT 0,
-    [WebAddress] NVARCHAR(255) NULL,
-    [OperCurrencyID] INT NOT NULL DEFAULT 0,
-    [CompBranch] NVARCHAR(255) NULL
-)
-GO
--- Bank accounts and their translations (shared with finance).
-CREATE TABLE [FMS_BankAccount] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(255) NULL,
-    [Description] NVARCHAR(255) NULL,
-    [BankID] INT NOT NULL DEFAULT 0,
-    [BSBNo] NVARCHAR(255) NULL,
-    [AccountNo] NVARCHAR(255) NULL,
-    [AccountName] NVARCHAR(255) NULL,
-    [ElecDepositNo] NVARCHAR(255) NULL,
-    [CardTypeID] INT NOT NULL DEFAULT 0,
-    [ExpDate] DATETIME NULL,
-    [GL_AccountID] INT NOT NULL DEFAULT 0,
-    [GL_LocationID] INT NOT NULL DEFAULT 0,
-    [CreditorID] INT NOT NULL DEFAULT 0,
-    [Notes] NVARCHAR(MAX) NULL,
-    [LastUpdated] DATETIME NULL,
-    [Active] INT NOT NULL DEFAULT 1,
-    [ChequeNumber] INT NOT NULL DEFAULT 0,
-    [ChequeNoLength] INT NOT NULL DEFAULT 0,
-    [CurrencyID] INT NOT NULL DEFAULT 0
-)
-GO
 CREATE TABLE [FMS_BankAccount_ML] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [BankAccountID] INT NOT NULL DEFAULT 0,
@@ -6744,26 +6686,6 @@ CREATE TABLE [FMS_BankAccount_ML] (
     [AccountNo] NVARCHAR(255) NULL,
     [AccountName] NVARCHAR(255) NULL,
     [Notes] NVARCHAR(MAX) NULL
-)
-GO
--- An invoice line's sub-lines: a consignment's charges as its invoice prints them (shared with finance).
-CREATE TABLE [FMS_InvoiceSublines] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [InvoiceLineID] INT NOT NULL DEFAULT 0,
-    [LineID] INT NOT NULL DEFAULT 0,
-    [TextField1] NVARCHAR(255) NULL,
-    [TextField2] NVARCHAR(255) NULL,
-    [TextField3] NVARCHAR(255) NULL,
-    [TextField4] NVARCHAR(255) NULL,
-    [TextField5] NVARCHAR(255) NULL,
-    [NumField1] FLOAT NOT NULL DEFAULT 0,
-    [NumField2] FLOAT NOT NULL DEFAULT 0,
-    [NumField3] FLOAT NOT NULL DEFAULT 0,
-    [NumField4] FLOAT NOT NULL DEFAULT 0,
-    [NumField5] FLOAT NOT NULL DEFAULT 0,
-    [NumField6] FLOAT NOT NULL DEFAULT 0,
-    [NumField7] FLOAT NOT NULL DEFAULT 0,
-    [DocumentLineID] FLOAT NOT NULL DEFAULT 0
 )
 GO
 -- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====
@@ -7996,30 +7918,6 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDI
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'SRV', 'Service invoice', 5)
 GO
--- Company information, parent and child companies (shared with services): the operating currency, GST type
--- and bank account the postings and printouts read; the child companies whose periods must close first.
-CREATE TABLE [CompanyInfo] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Name] NVARCHAR(255) NULL,
-    [TradingName] NVARCHAR(255) NULL,
-    [PostalAddressID] INT NOT NULL DEFAULT 0,
-    [PostalContact] NVARCHAR(255) NULL,
-    [OperationAddressID] INT NOT NULL DEFAULT 0,
-    [OperationContact] NVARCHAR(255) NULL,
-    [TelephoneNo] NVARCHAR(50) NULL,
-    [FaxNo] NVARCHAR(50) NULL,
-    [EmailAddress] NVARCHAR(255) NULL,
-    [ABN] NVARCHAR(50) NULL,
-    [LastUpdated] DATETIME NULL,
-    [UpdatedByID] INT NOT NULL DEFAULT 0,
-    [GSTTypeID] INT NOT NULL DEFAULT 0,
-    [BankAccountID] INT NOT NULL DEFAULT 0,
-    [WebAddress] NVARCHAR(255) NULL,
-    [OperCurrencyID] INT NOT NULL DEFAULT 0,
-    [CompBranch] NVARCHAR(50) NULL,
-    [GUID] UNIQUEIDENTIFIER NULL
-)
-GO
 CREATE TABLE [CompanyParent] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [CompanyCode] NVARCHAR(50) NULL,
@@ -8069,18 +7967,6 @@ CREATE TABLE [FMS_BankAccount] (
     [ChequeNoLength] INT NOT NULL DEFAULT 0,
     [CurrencyID] INT NOT NULL DEFAULT 0,
     [GUID] UNIQUEIDENTIFIER NULL
-)
-GO
-CREATE TABLE [FMS_BankAccount_ML] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [BankAccountID] INT NOT NULL DEFAULT 0,
-    [Code] NVARCHAR(255) NULL,
-    [Description] NVARCHAR(255) NULL,
-    [BSBNo] NVARCHAR(255) NULL,
-    [AccountNo] NVARCHAR(255) NULL,
-    [AccountName] NVARCHAR(255) NULL,
-    [Notes] NVARCHAR(MAX) NULL,
-    [LanguageID] INT NOT NULL DEFAULT 0
 )
 GO
 -- GL cost centres (names by language in [FMS_GL_CostCentre_ML]) and the maps of a child company's accounts
@@ -8834,34 +8720,6 @@ CREATE TABLE [ThaiTax_ManualEntry] (
     [LastUpdated] DATETIME NULL
 )
 GO
--- Stock cost distributions per document (shared with warehouse): cancelling a supplier invoice flags its
--- purchase orders' distributions for redistribution.
-CREATE TABLE [WMS_StockDistribution] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ProductID] INT NOT NULL DEFAULT 0,
-    [DocumentType] INT NOT NULL DEFAULT 0,
-    [DocumentID] INT NOT NULL DEFAULT 0,
-    [DocumentDate] DATETIME NULL,
-    [DistributedAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [NeedsRedistributionFlag] INT NOT NULL DEFAULT 0
-)
-GO
--- Asset depreciation per asset and GL period (shared with warehouse).
-CREATE TABLE [AMS_Depreciation] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [AssetID] INT NOT NULL DEFAULT 0,
-    [TranDate] DATETIME NULL,
-    [DeprDate] DATETIME NULL,
-    [GLYearID] INT NOT NULL DEFAULT 0,
-    [GLPeriodID] INT NOT NULL DEFAULT 0,
-    [BookDepr] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [BookOverride] INT NOT NULL DEFAULT 0,
-    [TaxDepr] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [TaxOverride] INT NOT NULL DEFAULT 0,
-    [IsDistributed] INT NOT NULL DEFAULT 0,
-    [UserID] INT NOT NULL DEFAULT 0
-)
-GO
 -- Interface tables for an outside warehouse system: purchase orders, stock transaction advices and requests.
 CREATE TABLE [GM_PurchaseOrder] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
@@ -8926,17 +8784,6 @@ CREATE TABLE [GM_StockTransactionRequest] (
 GO
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)
--- shared with services: who created, saved or verified a record (clsUserUpdateLog); ReferenceTypeID names the kind of record, UserUpdateTypeID holds eUserUpdateType.
-CREATE TABLE [UserUpdateLog] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
-    [ReferenceID] INT NOT NULL DEFAULT 0,
-    [ReferenceSubID] INT NOT NULL DEFAULT 0,
-    [UserUpdateTypeID] INT NOT NULL DEFAULT 0,
-    [UpdateDate] DATETIME NULL,
-    [UpdateUserID] INT NOT NULL DEFAULT 0
-)
-GO
 -- Employees (clsEmployee) and their names by language; time cards and shift notes point at them.
 CREATE TABLE [Employee] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
@@ -9299,26 +9146,6 @@ CREATE TABLE [FML_StdComment_ML] (
     [BlockText] NVARCHAR(MAX) NULL
 )
 GO
--- Containers a formula may be filled into.
-CREATE TABLE [FML_Container] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(50) NULL,
-    [Description] NVARCHAR(255) NULL,
-    [Capacity] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [Type] NVARCHAR(255) NULL,
-    [ProductID] INT NOT NULL DEFAULT 0,
-    [LastUpdated] DATETIME NULL,
-    [Active] INT NOT NULL DEFAULT 0,
-    [KiloCapacityFlag] INT NOT NULL DEFAULT 0
-)
-GO
-CREATE TABLE [FML_ContainerLine] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ProductID] INT NOT NULL DEFAULT 0,
-    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [ContainerID] INT NOT NULL DEFAULT 0
-)
-GO
 CREATE TABLE [FML_FormulaContainer] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [FormulaID] INT NOT NULL DEFAULT 0,
@@ -9564,21 +9391,6 @@ CREATE TABLE [FML_TSBatchLog] (
     [CurrentUserID] INT NOT NULL DEFAULT 0,
     [StartDateTime] DATETIME NULL,
     [EndDateTime] DATETIME NULL
-)
-GO
-CREATE TABLE [FML_TSTimeCardUpdate] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [WorkCentreID] INT NOT NULL DEFAULT 0,
-    [ShiftID] INT NOT NULL DEFAULT 0,
-    [ShiftStartDate] DATETIME NULL,
-    [TimeCardsUpdatedFlag] INT NOT NULL DEFAULT 0
-)
-GO
-CREATE TABLE [FML_TSTimeCardUpdateDetail] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [FML_TSTimeCardUpdateID] INT NOT NULL DEFAULT 0,
-    [MFG_TimeCardID] INT NOT NULL DEFAULT 0,
-    [HoursAdded] FLOAT NOT NULL DEFAULT 0
 )
 GO
 -- Routing (clsRoutingDetail): the routing of a BOM, its operations and their standard comments.
@@ -9909,21 +9721,6 @@ CREATE TABLE [MFG_ProductionSchedule] (
 )
 GO
 
--- shared with warehouse: package numbers (pre-printed or generated labels for packages and pallets); a batch card
--- completion names its package number (clsBatchCardCompletion).
-CREATE TABLE [WMS_PackageNumber] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [PackageNumber] NVARCHAR(255) NULL,
-    [BarCode] NVARCHAR(255) NULL,
-    [PackageTypeID] INT NOT NULL DEFAULT 0,
-    [StatusID] INT NOT NULL DEFAULT 0,
-    [CreatedBy] INT NOT NULL DEFAULT 0,
-    [CreatedDate] DATETIME NULL,
-    [PackageID] INT NOT NULL DEFAULT 0,
-    [PrefixID] INT NOT NULL DEFAULT 0,
-    [ReservedUserID] INT NOT NULL DEFAULT 0
-)
-GO
 -- A customer's own costs of a product from EffectiveDate on (lib/Pricing's cls_CustomerProductCost; customer cost updates, clsMFG_CostUpdate).
 CREATE TABLE [CustomerProductCost] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
@@ -11053,59 +10850,6 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderExtraCharges', 'SELECT [PurchaseOrderExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseOrderExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseOrderExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseOrderExtraCharges].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderExtraCharges].[ChargePriority], [PurchaseOrderExtraCharges].[ID]', '', 'Purchase order extra charges')
 GO
--- Extra charges (freight, handling, ...) that orders and credits carry, with their translations. -- shared with transport
-CREATE TABLE [ExtraCharge] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(255) NULL,
-    [Description] NVARCHAR(255) NULL,
-    [GLAccountID] INT NOT NULL DEFAULT 0,
-    [TypeID] INT NOT NULL DEFAULT 0,
-    [LastUpdated] DATETIME NULL,
-    [LastUpdatedUserID] INT NOT NULL DEFAULT 0,
-    [Active] INT NOT NULL DEFAULT -1,
-    [NonEditable] INT NOT NULL DEFAULT 0,
-    [ApplyFuelLevy] INT NOT NULL DEFAULT 0,
-    [ApplyToMinimum] INT NOT NULL DEFAULT 0,
-    [PricingCodePID] INT NOT NULL DEFAULT 0,
-    [UseCostCentreFlag] INT NOT NULL DEFAULT 0,
-    [ManualServiceFlag] INT NOT NULL DEFAULT 0
-)
-GO
-CREATE TABLE [ExtraCharge_ML] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ExtraChargeID] INT NOT NULL DEFAULT 0,
-    [LanguageID] INT NOT NULL DEFAULT 0,
-    [Code] NVARCHAR(255) NULL,
-    [Description] NVARCHAR(255) NULL
-)
-GO
--- Employees (the POS staff, salesmen) with their translations. -- shared with manufacturing
-CREATE TABLE [Employee] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [EmployeeNo] NVARCHAR(255) NULL,
-    [Name] NVARCHAR(255) NULL,
-    [IsCounterStaff] INT NOT NULL DEFAULT 0,
-    [SalesmanID] INT NOT NULL DEFAULT 0,
-    [EmployeeTypeID] INT NOT NULL DEFAULT 0,
-    [AddressID] INT NOT NULL DEFAULT 0,
-    [Active] INT NOT NULL DEFAULT -1,
-    [LastUpdated] DATETIME NULL,
-    [LastUserID] INT NOT NULL DEFAULT 0,
-    [PricingDebtorID] INT NOT NULL DEFAULT 0,
-    [CardNumber] NVARCHAR(255) NULL,
-    [MaxDiscount] DECIMAL(18,4) NOT NULL DEFAULT 0,
-    [DefaultWarehouseID] INT NOT NULL DEFAULT 0,
-    [DefaultDepotID] INT NOT NULL DEFAULT 0
-)
-GO
-CREATE TABLE [Employee_ML] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [EmployeeID] INT NOT NULL DEFAULT 0,
-    [LanguageID] INT NOT NULL DEFAULT 0,
-    [EmployeeNo] NVARCHAR(255) NULL,
-    [Name] NVARCHAR(255) NULL
-)
-GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
 -- Company information (clsCompanyInfo): the one row of the company's names, addresses ([Address]),
@@ -11130,70 +10874,6 @@ CREATE TABLE [CompanyInfo] (
     [OperCurrencyID] INT NOT NULL DEFAULT 0,
     [CompBranch] NVARCHAR(50) NULL,
     [GUID] UNIQUEIDENTIFIER NULL
-)
-GO
--- Group companies: the parent company's database (clsCompanyParent) and each child company's
--- database with its GL location (clsCompanyChild).
-CREATE TABLE [CompanyParent] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [CompanyCode] NVARCHAR(50) NULL,
-    [IPAddress] NVARCHAR(255) NULL,
-    [PortNumber] INT NOT NULL DEFAULT 0,
-    [DatabaseName] NVARCHAR(255) NULL,
-    [UserName] NVARCHAR(255) NULL,
-    [Password] NVARCHAR(255) NULL
-)
-GO
-CREATE TABLE [CompanyChild] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [CompanyCode] NVARCHAR(50) NULL,
-    [IPAddress] NVARCHAR(255) NULL,
-    [PortNumber] INT NOT NULL DEFAULT 0,
-    [DatabaseName] NVARCHAR(255) NULL,
-    [GLLocationID] INT NOT NULL DEFAULT 0,
-    [EmailAddress] NVARCHAR(255) NULL,
-    [EnteredByID] INT NOT NULL DEFAULT 0,
-    [DateEntered] DATETIME NULL,
-    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
-    [LastUpdated] DATETIME NULL,
-    [Username] NVARCHAR(255) NULL,
-    [Password] NVARCHAR(255) NULL
-)
-GO
--- Bank accounts (clsBankAccount), read by the company information and its printouts; text by language in _ML. -- shared with finance
-CREATE TABLE [FMS_BankAccount] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(50) NULL,
-    [Description] NVARCHAR(255) NULL,
-    [BankID] INT NOT NULL DEFAULT 0,
-    [BSBNo] NVARCHAR(20) NULL,
-    [AccountNo] NVARCHAR(50) NULL,
-    [AccountName] NVARCHAR(255) NULL,
-    [ElecDepositNo] NVARCHAR(50) NULL,
-    [CardTypeID] INT NOT NULL DEFAULT 0,
-    [ExpDate] DATETIME NULL,
-    [GL_AccountID] INT NOT NULL DEFAULT 0,
-    [GL_LocationID] INT NOT NULL DEFAULT 0,
-    [CreditorID] INT NOT NULL DEFAULT 0,
-    [Notes] NVARCHAR(MAX) NULL,
-    [LastUpdated] DATETIME NULL,
-    [Active] INT NOT NULL DEFAULT 1,
-    [ChequeNumber] INT NOT NULL DEFAULT 0,
-    [ChequeNoLength] INT NOT NULL DEFAULT 0,
-    [CurrencyID] INT NOT NULL DEFAULT 0,
-    [GUID] UNIQUEIDENTIFIER NULL
-)
-GO
-CREATE TABLE [FMS_BankAccount_ML] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [BankAccountID] INT NOT NULL DEFAULT 0,
-    [LanguageID] INT NOT NULL DEFAULT 0,
-    [Code] NVARCHAR(50) NULL,
-    [Description] NVARCHAR(255) NULL,
-    [BSBNo] NVARCHAR(20) NULL,
-    [AccountNo] NVARCHAR(50) NULL,
-    [AccountName] NVARCHAR(255) NULL,
-    [Notes] NVARCHAR(MAX) NULL
 )
 GO
 -- Folders where documents are kept (clsDirectoryConfig): one row a DIRECTORY_TYPE parameter, whose
@@ -11278,22 +10958,6 @@ CREATE TABLE [AuditLog_StandardMessage] (
     [Description] NVARCHAR(MAX) NULL,
     [LastUpdated] DATETIME NULL,
     [LastUpdatedUserID] INT NOT NULL DEFAULT 0
-)
-GO
--- Barcode scans logged by the handheld (clsBarcodeScanLog) against a manifest, depot and item line.
-CREATE TABLE [BarcodeScanLog] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Barcode] NVARCHAR(255) NULL,
-    [ManifestID] INT NOT NULL DEFAULT 0,
-    [ScanDate] DATETIME NULL,
-    [UserID] INT NOT NULL DEFAULT 0,
-    [WarehouseID] INT NOT NULL DEFAULT 0,
-    [DepotID] INT NOT NULL DEFAULT 0,
-    [ScanActionID] INT NOT NULL DEFAULT 0,
-    [ManifestQueueID] INT NOT NULL DEFAULT 0,
-    [DepotDockLocationID] INT NOT NULL DEFAULT 0,
-    [ScanQuantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
-    [CNItemLineID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Commands sent to devices on a serial port (clsComPortCommands), with the port's settings.
@@ -11722,21 +11386,6 @@ CREATE TABLE [SelectionDetail] (
     [LastUpdated] DATETIME NULL,
     [UserID] INT NOT NULL DEFAULT 0,
     [Active] INT NOT NULL DEFAULT 0
-)
-GO
--- The server queue (clsServerQueue): work the server does for a document, by ReferenceTypeEnum and ActionEnum; and system messages.
-CREATE TABLE [ServerQueue] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
-    [ReferenceID] INT NOT NULL DEFAULT 0,
-    [UserID] INT NOT NULL DEFAULT 0,
-    [LogWhen] DATETIME NULL,
-    [ActionEnum] INT NOT NULL DEFAULT 0,
-    [CurrentlyProcessing] INT NOT NULL DEFAULT 0,
-    [NumberAttempts] INT NOT NULL DEFAULT 0,
-    [SuspendedFlag] INT NOT NULL DEFAULT 0,
-    [LastError] NVARCHAR(MAX) NULL,
-    [PrinterAreaID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [SysMessage] (

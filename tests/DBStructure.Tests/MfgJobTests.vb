@@ -119,7 +119,7 @@ Public Class MfgJobTests
     <Fact>
     Public Sub SavedJobIsReadBackWithItsScrapCompletionAndVarianceLists()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", eMFGJobStatus.Scheduled)
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
