@@ -172,6 +172,30 @@ Public Class StandInCommand
                     End Using
                 Case StatementKind.Exec
                     RunProcedure(st, ds, dicVariables, iAffected)
+                Case StatementKind.OutputInto
+                    ' OUTPUT ... INTO: the rows the statement returns are written into the table.
+                    Dim lstRows As New List(Of Object())
+                    Using cmd = NewSqliteCommand(st.Sql, dicVariables)
+                        Using rdr = cmd.ExecuteReader()
+                            While rdr.Read()
+                                Dim aoRow(rdr.FieldCount - 1) As Object
+                                rdr.GetValues(aoRow)
+                                lstRows.Add(aoRow)
+                            End While
+                            iAffected = Math.Max(iAffected, 0) + Math.Max(rdr.RecordsAffected, 0)
+                        End Using
+                    End Using
+                    For Each aoRow In lstRows
+                        Dim asValues As New List(Of String)
+                        Dim dicRow = NewVariables()
+                        For k As Integer = 0 To aoRow.Length - 1
+                            asValues.Add("@__output" & k)
+                            dicRow("@__output" & k) = aoRow(k)
+                        Next
+                        Using cmd = NewSqliteCommand(st.Routine & " VALUES (" & String.Join(", ", asValues) & ")", dicRow)
+                            cmd.ExecuteNonQuery()
+                        End Using
+                    Next
                 Case StatementKind.Return
                     If st.Sql IsNot Nothing Then
                         Using cmd = NewSqliteCommand(st.Sql, dicVariables)

@@ -1,8 +1,11 @@
 ' Stands in for SQL Server's reading of a T-SQL batch: splits the batch into statements, reads
-' IF ... [ELSE ...] for the command to choose a branch, and rewrites, in each statement, only what
+' IF ... [ELSE ...] and BEGIN ... END for the command to choose a branch, and rewrites, in each statement, only what
 ' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM or with a join, IDENTITY columns, date parts,
-' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
-' list, + joining text, UPDATE ... FROM that names its target again, with a join or only an alias). SQLite runs the result.
+' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, SYS.TABLES, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
+' list, + joining text, UPDATE ... FROM that names its target again, with a join, only an alias or an alias as its target,
+' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
+' CROSS / OUTER APPLY, FOR XML PATH(''), variables set inside a statement, the database's functions and EXEC of its
+' procedures (TSqlRoutines)). SQLite runs the result.
 
 Friend Enum TokenKind
     Space
@@ -47,6 +50,8 @@ Friend Enum StatementKind
     SelectVariables
     ''' <summary>RETURN [expr]: ends the body (Sql gives the value, or is Nothing).</summary>
     [Return]
+    ''' <summary>A statement whose RETURNING rows go into a table (Routine: INSERT INTO table [(columns)]).</summary>
+    OutputInto
 End Enum
 
 ''' <summary>One statement of a batch: SQL for SQLite, or a variable step the command does itself.</summary>
@@ -87,8 +92,34 @@ Friend Module TSqlBatch
         Dim lstDefine = TSqlRoutines.DefinitionStatements(lstTokens)
         If lstDefine IsNot Nothing Then Return lstDefine
         If fnDefinition IsNot Nothing Then lstTokens = TSqlRoutines.ExpandTableFunctions(lstTokens, fnDefinition)
+        lstTokens = NameTableVariables(lstTokens)
         Dim i As Integer = 0
         Return ParseBlock(lstTokens, i, False)
+    End Function
+
+    ''' <summary>
+    ''' DECLARE @t [AS] TABLE (...): a table variable is SQLite's temporary table [@t], which its DECLARE
+    ''' creates anew; every @t of the batch names it.
+    ''' </summary>
+    Private Function NameTableVariables(lstIn As List(Of Token)) As List(Of Token)
+        Dim lstNames As New List(Of String)
+        For j As Integer = 0 To lstIn.Count - 1
+            If Not lstIn(j).IsWord("DECLARE") Then Continue For
+            Dim iVar = NextSignificant(lstIn, j)
+            Dim iType = If(iVar >= 0, NextSignificant(lstIn, iVar), -1)
+            If iType >= 0 AndAlso lstIn(iType).IsWord("AS") Then iType = NextSignificant(lstIn, iType)
+            If iType >= 0 AndAlso lstIn(iType).IsWord("TABLE") AndAlso lstIn(iVar).Text.StartsWith("@") Then lstNames.Add(lstIn(iVar).Text)
+        Next
+        If lstNames.Count = 0 Then Return lstIn
+        Dim lst As New List(Of Token)
+        For Each tok In lstIn
+            If tok.Kind = TokenKind.Word AndAlso lstNames.Exists(Function(v) String.Equals(v, tok.Text, StringComparison.OrdinalIgnoreCase)) Then
+                lst.Add(New Token(TokenKind.Name, "[" & lstNames.Find(Function(v) String.Equals(v, tok.Text, StringComparison.OrdinalIgnoreCase)) & "]"))
+            Else
+                lst.Add(tok)
+            End If
+        Next
+        Return lst
     End Function
 
     ''' <summary>
@@ -245,7 +276,10 @@ Friend Module TSqlBatch
                     End If
                     i += 1
                 End While
-                lst.Add(New Token(TokenKind.Name, sSql.Substring(iStart, i - iStart)))
+                Dim sName As String = sSql.Substring(iStart, i - iStart)
+                ' [Col ]: SQL Server leaves out the trailing spaces of a name.
+                If c = "["c AndAlso sName.EndsWith(" ]") Then sName = sName.Substring(0, sName.Length - 1).TrimEnd() & "]"
+                lst.Add(New Token(TokenKind.Name, sName))
             ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "@"c OrElse c = "#"c Then
                 While i < n AndAlso (Char.IsLetterOrDigit(sSql(i)) OrElse "_@#$".IndexOf(sSql(i)) >= 0) : i += 1 : End While
                 Dim sWord As String = sSql.Substring(iStart, i - iStart)
@@ -253,11 +287,22 @@ Friend Module TSqlBatch
                 If sWord.StartsWith("@@") AndAlso Array.IndexOf(_SystemVariables, sWord.Substring(2).ToUpperInvariant()) < 0 Then sWord = "@__" & sWord.Substring(2)
                 lst.Add(New Token(TokenKind.Word, sWord))
             ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < n AndAlso Char.IsDigit(sSql(i + 1))) Then
-                While i < n AndAlso (Char.IsLetterOrDigit(sSql(i)) OrElse sSql(i) = "."c OrElse
-                                     ((sSql(i) = "-"c OrElse sSql(i) = "+"c) AndAlso (sSql(i - 1) = "e"c OrElse sSql(i - 1) = "E"c) AndAlso Not sSql.Substring(iStart, 2).ToLower.StartsWith("0x")))
-                    i += 1
-                End While
+                ' A number ends where its digits do, as SQL Server reads it: 1ORDER BY is 1 and ORDER BY.
+                If c = "0"c AndAlso i + 1 < n AndAlso (sSql(i + 1) = "x"c OrElse sSql(i + 1) = "X"c) Then
+                    i += 2
+                    While i < n AndAlso Uri.IsHexDigit(sSql(i)) : i += 1 : End While
+                Else
+                    While i < n AndAlso (Char.IsDigit(sSql(i)) OrElse sSql(i) = "."c) : i += 1 : End While
+                    ' An exponent: e or E, a sign maybe, and digits.
+                    Dim iSign As Integer = i + 1
+                    If iSign < n AndAlso (sSql(iSign) = "+"c OrElse sSql(iSign) = "-"c) Then iSign += 1
+                    If i < n AndAlso (sSql(i) = "e"c OrElse sSql(i) = "E"c) AndAlso iSign < n AndAlso Char.IsDigit(sSql(iSign)) Then
+                        i = iSign
+                        While i < n AndAlso Char.IsDigit(sSql(i)) : i += 1 : End While
+                    End If
+                End If
                 lst.Add(New Token(TokenKind.Number, sSql.Substring(iStart, i - iStart)))
+                If i < n AndAlso (Char.IsLetter(sSql(i)) OrElse sSql(i) = "_"c) Then lst.Add(New Token(TokenKind.Space, " "))
             Else
                 Dim s2 As String = If(i + 1 < n, sSql.Substring(i, 2), "")
                 If s2 = "<=" OrElse s2 = ">=" OrElse s2 = "<>" OrElse s2 = "!=" OrElse s2 = "||" Then
@@ -382,6 +427,16 @@ Friend Module TSqlBatch
         Dim tokFirst = lstTokens(iFirst)
 
         If tokFirst.IsWord("DECLARE") Then
+            Dim iTable = NextSignificant(lstTokens, iFirst)
+            If lstTokens(iTable).Kind = TokenKind.Name AndAlso lstTokens(iTable).Text.StartsWith("[@") Then
+                ' A table variable (NameTableVariables): its temporary table, made anew.
+                Dim iColumns = lstTokens.FindIndex(iTable, Function(t) t.IsSymbol("("))
+                st.Kind = StatementKind.IfElse
+                st.Sql = "SELECT 1"
+                st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = "DROP TABLE IF EXISTS temp." & lstTokens(iTable).Text})
+                st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = Rewrite(Tokenize("CREATE TABLE temp." & lstTokens(iTable).Text & " " & Join(lstTokens, iColumns, lstTokens.Count - 1)))})
+                Return st
+            End If
             st.Kind = StatementKind.DeclareVariables
             ' DECLARE @a type [= value] [, @b type [= value]] ...
             For Each lstPart In SplitTopLevel(lstTokens, iFirst + 1, lstTokens.Count - 1)
@@ -452,9 +507,113 @@ Friend Module TSqlBatch
             Return st
         End If
 
+        If tokFirst.IsWord("INSERT", "UPDATE", "DELETE") Then
+            Dim stOutput = OutputStatement(lstTokens)
+            If stOutput IsNot Nothing Then Return stOutput
+        End If
+
         st.Kind = StatementKind.Sql
         st.Sql = Rewrite(lstTokens)
         Return st
+    End Function
+
+    ''' <summary>
+    ''' INSERT / UPDATE / DELETE ... OUTPUT INSERTED.a, ... [INTO @t [(cols)]] ...: SQLite's RETURNING a, ...
+    ''' gives the rows; with INTO, the command writes them into the table (Kind OutputInto), else they are
+    ''' the statement's result. (DELETED.x gives the value after an UPDATE, not before.)
+    ''' </summary>
+    Private Function OutputStatement(lstIn As List(Of Token)) As TSqlStatement
+        Dim iOutput As Integer = -1, iDepth As Integer = 0
+        For j As Integer = 0 To lstIn.Count - 1
+            If lstIn(j).IsSymbol("(") Then iDepth += 1
+            If lstIn(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lstIn(j).IsWord("OUTPUT") Then iOutput = j : Exit For
+        Next
+        If iOutput < 0 Then Return Nothing
+        ' The clause runs to INTO target [(columns)], or to the next part of the statement.
+        Dim iEnd As Integer = lstIn.Count - 1, iInto As Integer = -1
+        iDepth = 0
+        For j As Integer = iOutput + 1 To lstIn.Count - 1
+            If lstIn(j).IsSymbol("(") Then iDepth += 1
+            If lstIn(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lstIn(j).IsWord("INTO") Then iInto = j : Exit For
+            If iDepth = 0 AndAlso lstIn(j).IsWord("SELECT", "VALUES", "FROM", "WHERE", "DEFAULT") Then iEnd = j - 1 : Exit For
+        Next
+        Dim lstReturning = lstIn.GetRange(iOutput + 1, If(iInto >= 0, iInto, iEnd + 1) - iOutput - 1)
+        For j As Integer = lstReturning.Count - 2 To 0 Step -1
+            If lstReturning(j).IsWord("INSERTED", "DELETED") AndAlso lstReturning(j + 1).IsSymbol(".") Then lstReturning.RemoveRange(j, 2)
+        Next
+        Dim st As New TSqlStatement With {.Kind = StatementKind.Sql}
+        If iInto >= 0 Then
+            Dim iTarget = NextSignificant(lstIn, iInto)
+            iEnd = iTarget
+            Dim iColumns = NextSignificant(lstIn, iTarget)
+            If iColumns >= 0 AndAlso lstIn(iColumns).IsSymbol("(") Then iEnd = MatchingParen(lstIn, iColumns)
+            st.Kind = StatementKind.OutputInto
+            st.Routine = "INSERT INTO " & Join(lstIn, iTarget, iEnd)
+        End If
+        Dim lst As New List(Of Token)(lstIn)
+        lst.RemoveRange(iOutput, iEnd - iOutput + 1)
+        st.Sql = Rewrite(lst) & " RETURNING " & Rewrite(lstReturning)
+        Return st
+    End Function
+
+    ''' <summary>
+    ''' UPDATE a SET [a.]c = x, ... FROM T [AS] a ... [WHERE ...]: the target is the alias of a table of the FROM,
+    ''' which SQLite's UPDATE can't name. So the new values are worked out for each row of T over the whole
+    ''' FROM, and set by rowid: UPDATE T SET c = __u.c1 FROM (SELECT a.rowid AS __rowid, x AS c1, ... FROM T [AS] a
+    ''' ... [WHERE ...]) AS __u WHERE T.rowid = __u.__rowid. True where it rewrote the statement.
+    ''' </summary>
+    Private Function RewriteUpdateOfAlias(lst As List(Of Token), iUpdate As Integer) As Boolean
+        Dim iTarget = NextSignificant(lst, iUpdate)
+        Dim iSet = NextSignificant(lst, iTarget)
+        If iTarget < 0 OrElse iSet < 0 OrElse Not lst(iSet).IsWord("SET") Then Return False
+        Dim sTarget As String = TSqlRoutines.PlainName(lst(iTarget).Text)
+        Dim iFrom As Integer = -1, iDepth As Integer = 0
+        For j As Integer = iSet + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j : Exit For
+        Next
+        If iFrom < 0 Then Return False
+        ' The table that the alias names, at the FROM's own depth.
+        Dim sTable As String = Nothing
+        iDepth = 0
+        For j As Integer = iFrom + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth <> 0 OrElse Not String.Equals(TSqlRoutines.PlainName(lst(j).Text), sTarget, StringComparison.OrdinalIgnoreCase) Then Continue For
+            If lst(j).Kind <> TokenKind.Word AndAlso lst(j).Kind <> TokenKind.Name Then Continue For
+            Dim iTable = PrevSignificant(lst, j)
+            If lst(iTable).IsWord("AS") Then iTable = PrevSignificant(lst, iTable)
+            If (lst(iTable).Kind = TokenKind.Name OrElse lst(iTable).Kind = TokenKind.Word) AndAlso Not lst(iTable).IsWord(_NotTerms) AndAlso Not lst(iTable).IsWord("FROM") Then
+                sTable = lst(iTable).Text
+                Exit For
+            End If
+        Next
+        If sTable Is Nothing Then Return False
+
+        Dim lstNew As New List(Of Token)
+        Dim lstValues As New List(Of Token)
+        Dim k As Integer = 0
+        For Each lstItem In SplitTopLevel(lst, iSet + 1, iFrom - 1)
+            Dim iEquals = lstItem.FindIndex(Function(t) t.IsSymbol("="))
+            Dim iColumn = PrevSignificant(lstItem, iEquals)
+            lstNew.AddRange(Tokenize(If(k = 0, "", ", ") & lstItem(iColumn).Text & " = __u.[__value" & k & "]"))
+            lstValues.AddRange(Tokenize(", "))
+            lstValues.AddRange(lstItem.GetRange(iEquals + 1, lstItem.Count - iEquals - 1))
+            lstValues.AddRange(Tokenize(" AS [__value" & k & "] "))
+            k += 1
+        Next
+        lstNew.InsertRange(0, Tokenize(" SET "))
+        lstNew.AddRange(Tokenize(" FROM (SELECT " & lst(iTarget).Text & ".rowid AS __rowid"))
+        lstNew.AddRange(lstValues)
+        lstNew.AddRange(lst.GetRange(iFrom, lst.Count - iFrom))
+        lstNew.AddRange(Tokenize(") AS __u WHERE " & sTable & ".rowid = __u.__rowid"))
+        lst.RemoveRange(iTarget, lst.Count - iTarget)
+        lst.Add(New Token(TokenKind.Name, sTable))
+        lst.AddRange(lstNew)
+        Return True
     End Function
 
     ''' <summary>
@@ -462,6 +621,7 @@ Friend Module TSqlBatch
     ''' may not name the target again, so T and its join words leave the FROM (which keeps X) and c joins the WHERE.
     ''' </summary>
     Private Sub RewriteUpdateFrom(lst As List(Of Token), iUpdate As Integer)
+        If RewriteUpdateOfAlias(lst, iUpdate) Then Exit Sub
         Dim iTarget = NextSignificant(lst, iUpdate)
         If iTarget < 0 Then Exit Sub
         Dim sTarget As String = lst(iTarget).Text.Trim("["c, "]"c, """"c)
@@ -615,6 +775,7 @@ Friend Module TSqlBatch
 
         If iFirst >= 0 Then RewriteAssignments(lst, iFirst)
         RewriteApply(lst)
+        RewriteForXmlPath(lst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("UPDATE") Then RewriteUpdateFrom(lst, iFirst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("DELETE") Then RewriteDeleteFrom(lst, iFirst)
 
@@ -660,7 +821,7 @@ Friend Module TSqlBatch
                 Continue While
             ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "IFNULL")
-            ElseIf tok.IsWord("DATEADD", "DATEDIFF") AndAlso bCall Then
+            ElseIf tok.IsWord("DATEADD", "DATEDIFF", "DATEPART") AndAlso bCall Then
                 ' The date part is a bare word in T-SQL; the SQLite function takes it as text.
                 Dim iPart = NextSignificant(lst, iNext)
                 If iPart >= 0 AndAlso lst(iPart).Kind = TokenKind.Word Then lst(iPart) = New Token(TokenKind.Text, "'" & lst(iPart).Text & "'")
@@ -722,6 +883,12 @@ Friend Module TSqlBatch
                 lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
                 lst.Insert(i, New Token(TokenKind.Word, "(SELECT c.name AS name, m.rowid AS object_id FROM sqlite_master AS m " &
                                                         "JOIN pragma_table_info(m.name) AS c WHERE m.type IN ('table', 'view'))"))
+            ElseIf tok.IsWord("SYS") AndAlso iNext >= 0 AndAlso lst(iNext).IsSymbol(".") AndAlso
+                   NextSignificant(lst, iNext) >= 0 AndAlso lst(NextSignificant(lst, iNext)).IsWord("TABLES") Then
+                ' SYS.TABLES: each table of the database (not SQLite's own, nor the stand-in's StandIn_Routines).
+                lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
+                lst.Insert(i, New Token(TokenKind.Word, "(SELECT m.name AS name, m.rowid AS object_id FROM sqlite_master AS m WHERE m.type = 'table' " &
+                                                        "AND m.name NOT LIKE 'sqlite!_%' ESCAPE '!' AND m.name <> '" & TSqlRoutines.RoutineTable & "')"))
             ElseIf tok.IsWord("COL_LENGTH") AndAlso bCall Then
                 ' COL_LENGTH('T', 'C'): NULL when T has no column C; SQLite keeps no byte length, so a
                 ' column that exists gives 1.
@@ -764,6 +931,41 @@ Friend Module TSqlBatch
         End If
         Return iItem
     End Function
+
+    ''' <summary>
+    ''' (SELECT expr FROM ... FOR XML PATH('')): SQL Server joins the rows' text into one (NULL for no rows);
+    ''' SQLite's group_concat does: (SELECT group_concat(__xml, '') FROM (SELECT expr AS __xml FROM ...)).
+    ''' </summary>
+    Private Sub RewriteForXmlPath(lst As List(Of Token))
+        While True
+            Dim iFor = lst.FindIndex(Function(t) t.IsWord("FOR"))
+            While iFor >= 0
+                Dim iXml = NextSignificant(lst, iFor)
+                If iXml >= 0 AndAlso lst(iXml).IsWord("XML") Then Exit While
+                iFor = lst.FindIndex(iFor + 1, Function(t) t.IsWord("FOR"))
+            End While
+            If iFor < 0 Then Exit Sub
+            Dim iOpen = lst.FindIndex(iFor, Function(t) t.IsSymbol("("))
+            Dim iClose = MatchingParen(lst, iOpen)
+            ' The SELECT it ends, and that SELECT's FROM, at the same depth.
+            Dim iSelect As Integer = -1, iFrom As Integer = -1, iDepth As Integer = 0
+            For j As Integer = iFor - 1 To 0 Step -1
+                If lst(j).IsSymbol(")") Then iDepth += 1
+                If lst(j).IsSymbol("(") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j
+                If iDepth = 0 AndAlso lst(j).IsWord("SELECT") Then iSelect = j : Exit For
+            Next
+            If iSelect < 0 OrElse iFrom < 0 Then Throw New NotSupportedException("FOR XML PATH needs SELECT ... FROM.")
+            Dim lstNew As New List(Of Token)
+            lstNew.AddRange(Tokenize("SELECT group_concat(__xml, '') FROM (SELECT "))
+            lstNew.AddRange(lst.GetRange(iSelect + 1, iFrom - iSelect - 1))
+            lstNew.AddRange(Tokenize(" AS __xml "))
+            lstNew.AddRange(lst.GetRange(iFrom, iFor - iFrom))
+            lstNew.AddRange(Tokenize(") "))
+            lst.RemoveRange(iSelect, iClose - iSelect + 1)
+            lst.InsertRange(iSelect, lstNew)
+        End While
+    End Sub
 
     ''' <summary>
     ''' X CROSS APPLY src [AS] a, X OUTER APPLY src [AS] a: SQLite has no lateral join, but its json_each

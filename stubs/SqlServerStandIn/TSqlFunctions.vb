@@ -1,5 +1,9 @@
 ' Stands in for SQL Server's built-in functions that SQLite lacks (GETDATE, SYSDATETIMEOFFSET, DATEADD,
-' DATEDIFF, LEN, CONVERT, RIGHT, REGEXP for LIKE with [ ] classes, RAISERROR), added to SQLite as functions of the same name. Dates travel as ISO text, as SQLite keeps them.
+' DATEDIFF, DATEPART, YEAR, MONTH, DAY, LEN, CONVERT, RIGHT, STUFF, DATALENGTH, SERVERPROPERTY, REGEXP for LIKE
+' with [ ] classes, RAISERROR), added to SQLite as functions of the same name, and for what the stand-in's
+' rewriting calls: the database's functions (TSQL_CALL, TSQL_TABLE), variables set row by row (TSQL_SETVAR,
+' TSQL_GETVAR) and + where the batch doesn't show text or numbers (TSQL_ADD). Dates travel as ISO text, as
+' SQLite keeps them.
 Imports System.Globalization
 
 Friend Module TSqlDates
@@ -396,5 +400,103 @@ Public Class TSqlAdd
         Dim dblValue As Double
         If Double.TryParse(CStr(oValue).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, dblValue) Then Return dblValue
         Throw New InvalidCastException("Conversion failed when converting the value '" & CStr(oValue) & "' to a number.")
+    End Function
+End Class
+
+''' <summary>YEAR(date), MONTH(date), DAY(date) and DATEPART(part, date): the date's part as a number.</summary>
+Friend Module TSqlDateParts
+    Public Function DatePart(sPart As String, oDate As Object) As Object
+        If IsNull(oDate) Then Return DBNull.Value
+        Dim dte As DateTime = ToDate(oDate)
+        Select Case sPart.ToLowerInvariant()
+            Case "year", "yy", "yyyy" : Return CLng(dte.Year)
+            Case "quarter", "qq", "q" : Return CLng((dte.Month - 1) \ 3 + 1)
+            Case "month", "mm", "m" : Return CLng(dte.Month)
+            Case "dayofyear", "dy", "y" : Return CLng(dte.DayOfYear)
+            Case "day", "dd", "d" : Return CLng(dte.Day)
+            ' Weeks start on Sunday (SQL Server's default DATEFIRST 7): 1 January is in week 1, Sunday is day 1.
+            Case "week", "wk", "ww" : Return CLng((dte.DayOfYear - 1 + CInt(New DateTime(dte.Year, 1, 1).DayOfWeek)) \ 7 + 1)
+            Case "weekday", "dw", "w" : Return CLng(dte.DayOfWeek) + 1
+            Case "hour", "hh" : Return CLng(dte.Hour)
+            Case "minute", "mi", "n" : Return CLng(dte.Minute)
+            Case "second", "ss", "s" : Return CLng(dte.Second)
+            Case "millisecond", "ms" : Return CLng(dte.Millisecond)
+            Case Else : Throw New ArgumentException("DATEPART: unknown date part " & sPart)
+        End Select
+    End Function
+End Module
+
+<SqliteFunction(Name:="DATEPART", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlDatePart
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        Try
+            Return DatePart(Convert.ToString(args(0)), args(1))
+        Catch ex As Exception
+            Return ex
+        End Try
+    End Function
+End Class
+
+<SqliteFunction(Name:="YEAR", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlYear
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        Return DatePart("year", args(0))
+    End Function
+End Class
+
+<SqliteFunction(Name:="MONTH", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlMonth
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        Return DatePart("month", args(0))
+    End Function
+End Class
+
+<SqliteFunction(Name:="DAY", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlDay
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        Return DatePart("day", args(0))
+    End Function
+End Class
+
+<SqliteFunction(Name:="STUFF", Arguments:=4, FuncType:=FunctionType.Scalar)>
+Public Class TSqlStuff
+    Inherits SqliteFunction
+    ''' <summary>STUFF(text, start, length, insert): text with length characters from start replaced by insert.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(0)) OrElse IsNull(args(1)) OrElse IsNull(args(2)) Then Return DBNull.Value
+        Dim sValue As String = Convert.ToString(args(0), CultureInfo.InvariantCulture)
+        Dim iStart As Integer = Convert.ToInt32(args(1), CultureInfo.InvariantCulture)
+        Dim iLength As Integer = Convert.ToInt32(args(2), CultureInfo.InvariantCulture)
+        If iStart < 1 OrElse iStart > sValue.Length OrElse iLength < 0 Then Return DBNull.Value
+        iLength = Math.Min(iLength, sValue.Length - iStart + 1)
+        Return sValue.Remove(iStart - 1, iLength).Insert(iStart - 1, If(IsNull(args(3)), "", Convert.ToString(args(3), CultureInfo.InvariantCulture)))
+    End Function
+End Class
+
+<SqliteFunction(Name:="DATALENGTH", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlDataLength
+    Inherits SqliteFunction
+    ''' <summary>DATALENGTH(x): the bytes x takes: 2 a character (NVARCHAR), a binary's length, 8 for a number.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(0)) Then Return DBNull.Value
+        If TypeOf args(0) Is Byte() Then Return CLng(CType(args(0), Byte()).Length)
+        If TypeOf args(0) Is String Then Return CLng(CStr(args(0)).Length * 2)
+        Return 8L
+    End Function
+End Class
+
+<SqliteFunction(Name:="SERVERPROPERTY", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Public Class TSqlServerProperty
+    Inherits SqliteFunction
+    ''' <summary>SERVERPROPERTY('ServerName' or 'MachineName'): this machine's name; NULL for the rest, as for a property SQL Server doesn't know.</summary>
+    Public Overrides Function Invoke(args() As Object) As Object
+        Select Case Convert.ToString(args(0)).ToLowerInvariant()
+            Case "servername", "machinename", "computernamephysicalnetbios" : Return Environment.MachineName
+            Case Else : Return DBNull.Value
+        End Select
     End Function
 End Class

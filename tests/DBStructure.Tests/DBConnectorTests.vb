@@ -110,4 +110,17 @@ Public Class DBConnectorTests
         dbc.CloseDatabase()
     End Sub
 
+    <Fact>
+    Public Sub ViewOfAQueryKeepsItsDataSet()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim iParams As Integer = dbc.GetDataTable("SELECT ID FROM [Param]").Rows.Count
+        ' The helper reads dtvView.Table.DataSet: a view out of its data set gave no items.
+        Dim cboEditor As New DevExpress.XtraEditors.Repository.RepositoryItemComboBox
+        Call New clsXtraGridEditorHelper(typConnection).InitTableObjectComboBox(cboEditor, "[Param]", "[Code]", "[Description]", "")
+        Assert.True(iParams > 0)
+        Assert.Equal(iParams, cboEditor.Items.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

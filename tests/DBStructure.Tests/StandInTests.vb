@@ -89,4 +89,103 @@ Public Class StandInTests
         Assert.Contains("GetSQL_Insert_FML_BatchCardPlan", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub JournalLinesMadeFromDistributionsAreNumberedInTurn()
+        ' UPDATE ... SET @LineNo = [JournalLineNo] = @LineNo + 1: the variable and the column are set row by row.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_JournalHeader] ([JournalDescription]) VALUES (@Description)", New Hashtable From {{"@Description", "Month end"}}))
+        Dim lHeaderID As Long = dbc.Identity
+        Dim sInsert As String = "INSERT INTO [FMS_DistributionDetail] ([JournalHeaderID], [GL_LocationID], [GL_AccountID], [Amount], [ExchangeRate], [CurrencyID]) VALUES (@HeaderID, 1, @AccountID, @Amount, 1, 1)"
+        For Each aoLine In {New Object() {10, 100D}, New Object() {10, 50D}, New Object() {20, -150D}}
+            Assert.True(dbc.ExecSQL(sInsert, New Hashtable From {{"@HeaderID", lHeaderID}, {"@AccountID", aoLine(0)}, {"@Amount", aoLine(1)}}))
+        Next
+
+        Assert.True(dbc.ExecTransaction(clsJournalDetail.GetSQL_SaveJournalDetailFromDistribution(lHeaderID, typConnection)))
+
+        Dim hshHeader As New Hashtable From {{"@HeaderID", lHeaderID}}
+        Assert.Equal("1|10|150|Month end;2|20|-150|Month end", Rows(dbc.GetDataTable("SELECT [JournalLineNo], [GL_AccountID], CAST([Amount] AS INT), [Description] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = @HeaderID ORDER BY [JournalLineNo]", hshHeader)))
+        ' Each distribution row points at the journal line of its account.
+        Assert.Equal("10|1;10|1;20|2", Rows(dbc.GetDataTable("SELECT DD.[GL_AccountID], JD.[JournalLineNo] FROM [FMS_DistributionDetail] DD INNER JOIN [FMS_JournalDetail] JD ON JD.ID = DD.JournalLineID WHERE DD.[JournalHeaderID] = @HeaderID ORDER BY DD.ID", hshHeader)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BatchCardTakesTheStartAndEndOfItsPlans()
+        ' UPDATE BC SET BC.ScheduledDate = ... FROM [FML_BatchCard] BC INNER JOIN (SELECT ...) SCHED ON ...: the target is an alias.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCard] ([BatchNumber]) VALUES ('B1'), ('B2')"))
+        Dim lSecondID As Long = dbc.Identity
+        Dim lFirstID As Long = lSecondID - 1
+        Dim sPlan As String = "INSERT INTO [FML_BatchCardPlan] ([BatchCardID], [BatchDateTime], [DurationHours]) VALUES (@CardID, @At, @Hours)"
+        Assert.True(dbc.ExecSQL(sPlan, New Hashtable From {{"@CardID", lFirstID}, {"@At", #1/2/2026 8:00:00 AM#}, {"@Hours", 3}}))
+        Assert.True(dbc.ExecSQL(sPlan, New Hashtable From {{"@CardID", lFirstID}, {"@At", #1/3/2026 6:00:00 AM#}, {"@Hours", 1.5}}))
+        Assert.True(dbc.ExecSQL(sPlan, New Hashtable From {{"@CardID", lSecondID}, {"@At", #1/4/2026 6:00:00 AM#}, {"@Hours", 2}}))
+
+        Assert.True(clsBatchCardPlan.UpdateBatchCardsWithSchedule(typConnection, lFirstID))
+
+        Dim dtbCards As DataTable = dbc.GetDataTable("SELECT [ScheduledDate], [ScheduledEndDate] FROM [FML_BatchCard] ORDER BY [ID]")
+        Assert.Equal(#1/2/2026 8:00:00 AM#, CDate(dtbCards.Rows(0)("ScheduledDate")))
+        Assert.Equal(#1/3/2026 7:30:00 AM#, CDate(dtbCards.Rows(0)("ScheduledEndDate")))
+        ' Only the card asked for.
+        Assert.True(IsDBNull(dtbCards.Rows(1)("ScheduledDate")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub LocksOfSeveralRecordsAreRemovedTogether()
+        ' "... RefTypeID = 31AND ReferenceID IN(...)": SQL Server ends a number where its digits do.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        For Each lReferenceID In {5L, 6L, 7L}
+            Assert.True(dbc.ExecSQL("INSERT INTO [RecordLock] ([RefTypeID], [ReferenceID]) VALUES (31, @ReferenceID)", New Hashtable From {{"@ReferenceID", lReferenceID}}))
+        Next
+
+        Assert.True(clsRecordLock.UnLockRecords(31, New List(Of Long) From {5, 7}, typConnection))
+
+        Assert.Equal("6", Rows(dbc.GetDataTable("SELECT [ReferenceID] FROM [RecordLock]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub UnavailableDayOfTheMonthIsNotAvailable()
+        ' MONTH(DateDayUnavail) and YEAR(DateDayUnavail) pick the month's unavailable days.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each dteDay In {#3/4/2026#, #4/6/2026#}
+            Assert.True(clsUnavailableDates.Insert_UnavailableDates(New cls_UnavailableDates With {.DateDayUnavail = dteDay, .Active = 1, .TypeID = e_UnavailableDateType.FML}, typConnection))
+        Next
+
+        Dim lstDays As List(Of Date) = clsUnavailableDates.GetAllAvailableDays(2026, 3, Nothing, typConnection, e_UnavailableDateType.FML)
+
+        ' March 2026 has 22 weekdays; the 4th is taken out.
+        Assert.Equal(21, lstDays.Count)
+        Assert.DoesNotContain(#3/4/2026#, lstDays)
+        Assert.Contains(#3/5/2026#, lstDays)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub JobNumberTakenOnACloneWhileTheJobsTransactionIsOpen()
+        ' The number comes from a cloned connection that writes and commits inside the job's own transaction.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        AddAutoNumber(typConnection, "COMMON_NUMBER", "CommonNumber", "DocNumber", "J")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('MFG_JOB_STATUS', 'SCHEDULED', 'SCHEDULED', @Value, 1)", New Hashtable From {{"@Value", CInt(eMFGJobStatus.Scheduled)}}))
+        Dim lStatusID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('FRAME', 'FRAME')"))
+        Dim typJob As New cls_MFG_Job With {.JobNumber = "", .ProductID = dbc.Identity, .Quantity = 1, .OriginalQuantity = 1, .OutstandingQuantity = 1, .StatusID = lStatusID,
+                                            .WarehouseID = 3, .FGWarehouseID = 3, .JobDate = #3/1/2027#, .ScheduledStartDate = #3/2/2027#, .ScheduledFinishDate = #3/5/2027#, .DateRequired = #3/6/2027#}
+        typJob.Processes = {New cls_MFG_BOMProcess With {.ID = 7, .ProductID = typJob.ProductID, .Quantity = 1, .SortingPosition = 1}}
+        typJob.OperationLines = {New cls_MFG_JobOperation With {.OperationNo = 10, .OperationDesc = "Weld", .BOMNodeID = 7, .ProductID = typJob.ProductID, .Quantity = 1}}
+
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+
+        Assert.Equal("J0001", typJob.JobNumber)
+        Assert.Equal("J0001", Rows(dbc.GetDataTable("SELECT [DocNumber] FROM [CommonNumber]")))
+        Assert.Equal("J0001", Rows(dbc.GetDataTable("SELECT [JobNumber] FROM [MFG_Job] WHERE [ID] = @ID", New Hashtable From {{"@ID", typJob.ID}})))
+        Assert.False(dbc.IsInTransaction())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
