@@ -435,7 +435,7 @@ Public Class clsBatchPlanning
             If typBatchCard Is Nothing Then Return False
             If Not CheckLocks(typBatchCard, typConnection) Then Return False
 
-            Dim glPlans As List(Of cls_FML_BatchCardPlan) = clsBatchCardPlan.GetFML_BatchCardPlans(" WHERE [BatchCardID] = " & typBatchCard.ID.ToString & " ORDER BY [BatchDateTime], [ID]", typConnection)
+            Dim glPlans As List(Of cls_FML_BatchCardPlan) = GetPlans(" WHERE [BatchCardID] = @BatchCardID ORDER BY [BatchDateTime], [ID]", New Hashtable From {{"@BatchCardID", typBatchCard.ID}}, typConnection)
             If glPlans.Count = 0 OrElse Math.Abs(decBalance) < 0.001D Then
                 decBalance = 0
                 Return True
@@ -521,9 +521,7 @@ Public Class clsBatchPlanning
             If sWhere = "" Then Return True
 
             ' The plans are read first so their shifts can be tidied once they are gone.
-            Dim sSelectWhere As String = " WHERE [BatchCardID] = " & _lBatchCardID.ToString
-            If _lBatchCardID = 0 Then sSelectWhere = " WHERE [TopMostMasterBatchID] = " & lTopMostMasterBatchID.ToString
-            Dim glPlans As List(Of cls_FML_BatchCardPlan) = clsBatchCardPlan.GetFML_BatchCardPlans(sSelectWhere, typConnection)
+            Dim glPlans As List(Of cls_FML_BatchCardPlan) = GetPlans(" WHERE " & sWhere, hshParameters, typConnection)
             If glPlans.Count = 0 Then Return True
 
             bSuccess = typConnection.dbcConnector.ExecSQL(clsBatchCardPlan.GetSQL_Delete_FML_BatchCardPlan(sWhere, typConnection), hshParameters)
@@ -605,7 +603,7 @@ Public Class clsBatchPlanning
             If decRequired < 0 Then decRequired = 0
 
             Dim decPlanned As Decimal = 0
-            Dim glPlans As List(Of cls_FML_BatchCardPlan) = clsBatchCardPlan.GetFML_BatchCardPlans(" WHERE [BatchCardID] = " & typBatchCard.ID.ToString & " ORDER BY [BatchDateTime], [ID]", typConnection)
+            Dim glPlans As List(Of cls_FML_BatchCardPlan) = GetPlans(" WHERE [BatchCardID] = @BatchCardID ORDER BY [BatchDateTime], [ID]", New Hashtable From {{"@BatchCardID", typBatchCard.ID}}, typConnection)
             For Each typPlan As cls_FML_BatchCardPlan In glPlans
                 decPlanned += ToBatchCardUOM(CDec(typPlan.Quantity), typPlan.UOMID, typBatchCard, typConnection)
                 AddPlanned(typPlan.BatchDateTime, typPlan.ShiftStartDate, CDec(typPlan.DurationHours), GetShift(typPlan.ShiftID, typConnection))
@@ -1015,10 +1013,10 @@ Public Class clsBatchPlanning
     Private Sub LoadCurrentSchedules(ByVal lWorkCentreID As Long, ByVal typConnection As clsConnectionVars)
         Try
             If _dtvCurrentSchedules IsNot Nothing Then Exit Sub
-            Dim sWhere As String = " WHERE [WorkCentreID] = " & lWorkCentreID.ToString
-            sWhere &= " AND [ShiftStartDate] >= " & typConnection.dbcConnector.Date2SQL(_dtCursor.Date.AddDays(-1))
+            Dim sWhere As String = " WHERE [WorkCentreID] = @WorkCentreID AND [ShiftStartDate] >= @From"
             sWhere &= " ORDER BY WorkCentreID, ShiftStartDate, ShiftID, BatchDateTime"
-            _dtvCurrentSchedules = typConnection.dbcConnector.GetDataView(clsBatchCardPlan.GetSQL_FML_BatchCardPlan(typConnection, sWhere, 0))
+            _dtvCurrentSchedules = typConnection.dbcConnector.GetDataView(clsBatchCardPlan.GetSQL_FML_BatchCardPlan(typConnection, sWhere, 0),
+                                                                          New Hashtable From {{"@WorkCentreID", lWorkCentreID}, {"@From", _dtCursor.Date.AddDays(-1)}})
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -1255,7 +1253,9 @@ Public Class clsBatchPlanning
             End If
             Dim sdProducts As SortedDictionary(Of Long, cls_FML_ProcedureFinProduct) = _Buffer_ProcFinProd(typBatchCard.ProcedureID)
             If Not sdProducts.ContainsKey(typBatchCard.ProductID) Then
-                sdProducts.Add(typBatchCard.ProductID, clsProcedureFinProduct.GetFML_ProcedureFinProduct(" WHERE [ProcedureID] = " & typBatchCard.ProcedureID.ToString & " AND [ProductID] = " & typBatchCard.ProductID.ToString, typConnection))
+                Dim sSQL As String = clsProcedureFinProduct.GetSQL_FML_ProcedureFinProduct(typConnection, " WHERE [ProcedureID] = @ProcedureID AND [ProductID] = @ProductID")
+                Dim dtsRate As DataSet = typConnection.dbcConnector.GetDataSet(sSQL, New Hashtable From {{"@ProcedureID", typBatchCard.ProcedureID}, {"@ProductID", typBatchCard.ProductID}})
+                sdProducts.Add(typBatchCard.ProductID, clsProcedureFinProduct.Populate_FML_ProcedureFinProduct(dtsRate, typConnection))
             End If
             Dim typRate As cls_FML_ProcedureFinProduct = sdProducts(typBatchCard.ProductID)
             If typRate Is Nothing OrElse typRate.UnitsPerHour <= 0 Then
@@ -1335,5 +1335,19 @@ Public Class clsBatchPlanning
     End Function
 
 #End Region
+
+    ''' <summary>The plans that sWhere selects with its parameters, each read as clsBatchCardPlan reads them.</summary>
+    Private Shared Function GetPlans(ByVal sWhere As String, ByVal hshParameters As Hashtable, ByVal typConnection As clsConnectionVars) As List(Of cls_FML_BatchCardPlan)
+        Dim glPlans As New List(Of cls_FML_BatchCardPlan)
+        Dim dtsPlans As DataSet = typConnection.dbcConnector.GetDataSet(clsBatchCardPlan.GetSQL_FML_BatchCardPlan(typConnection, sWhere), hshParameters)
+        If typConnection.dbcConnector.DatasetIsEmpty(dtsPlans) = TrueFalseErrorType.Error Then
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+            Return glPlans
+        End If
+        For iRow As Integer = 0 To dtsPlans.Tables(0).Rows.Count - 1
+            glPlans.Add(clsBatchCardPlan.Populate_FML_BatchCardPlan(dtsPlans, typConnection, iRow))
+        Next
+        Return glPlans
+    End Function
 
 End Class

@@ -16,7 +16,8 @@ Public Class clsWorkCentre_ML
                     Return False
                 End If
                 Dim lLanguageID As Long = typConnection.chlHandler.Language.CurrentLanguageID
-                Dim dsExisting As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [MFG_WorkCentre_ML] WHERE [WorkCentreID] = " & .ID & " AND [LanguageID] = " & lLanguageID)
+                Dim dsExisting As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [MFG_WorkCentre_ML] WHERE [WorkCentreID] = @WorkCentreID AND [LanguageID] = @LanguageID",
+                                                                                   New Hashtable From {{"@WorkCentreID", .ID}, {"@LanguageID", lLanguageID}})
                 Dim sSQL As String
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dsExisting)
                     Case DBConnector.TrueFalseErrorType.False

@@ -20,7 +20,8 @@ Public Class clsSecurity
 
         Try
             Dim dbc As DBConnector.iDatabaseInterface = chlHandler.DatabaseObject
-            Dim dtsUser As DataSet = dbc.GetDataSet("SELECT [SuperUser] FROM [User] WHERE [ID] = " & lUserID.ToString)
+            Dim hshUser As New Hashtable From {{"@UserID", lUserID}}
+            Dim dtsUser As DataSet = dbc.GetDataSet("SELECT [SuperUser] FROM [User] WHERE [ID] = @UserID", hshUser)
             If dbc.DatasetIsEmpty(dtsUser) = DBConnector.TrueFalseErrorType.Error Then Throw dbc.GetErrorException
             If dtsUser.Tables(0).Rows.Count = 1 Then
                 _bIsSuperUser = Val(dtsUser.Tables(0).Rows(0)("SuperUser").ToString) = 1
@@ -31,8 +32,8 @@ Public Class clsSecurity
                                  " INNER JOIN [UserGroup_FunctionGroup] UGFG ON UGFG.[UserGroupID] = UUG.[UserGroupID] " &
                                  " INNER JOIN [Function_FunctionGroup] FFG ON FFG.[FunctionGroupID] = UGFG.[FunctionGroupID] " &
                                  " INNER JOIN [Function] F ON F.[ID] = FFG.[FunctionID] " &
-                                 " WHERE UUG.[UserID] = " & lUserID.ToString
-            Dim dtsFunctions As DataSet = dbc.GetDataSet(sSQL)
+                                 " WHERE UUG.[UserID] = @UserID"
+            Dim dtsFunctions As DataSet = dbc.GetDataSet(sSQL, hshUser)
             If dbc.DatasetIsEmpty(dtsFunctions) = DBConnector.TrueFalseErrorType.Error Then Throw dbc.GetErrorException
             For Each drwFunction As DataRow In dtsFunctions.Tables(0).Rows
                 _hsUserFunctions.Add(drwFunction("Code").ToString.Trim)
@@ -83,7 +84,7 @@ Public Class clsSecurity
     ''' <summary>True when this installation has the function (a [Function] row with that code), whoever holds it.</summary>
     Public Function FunctionExists(ByVal sFunctionCode As String) As Boolean
         Dim dbc As DBConnector.iDatabaseInterface = _chlHandler.DatabaseObject
-        Dim dtsFunction As DataSet = dbc.GetDataSet("SELECT [ID] FROM [Function] WHERE [Code] = " & dbc.Str2SQL(If(sFunctionCode, "").Trim))
+        Dim dtsFunction As DataSet = dbc.GetDataSet("SELECT [ID] FROM [Function] WHERE [Code] = @Code", New Hashtable From {{"@Code", If(sFunctionCode, "").Trim}})
         If dbc.DatasetIsEmpty(dtsFunction) = DBConnector.TrueFalseErrorType.Error Then
             _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, dbc.GetErrorException, MsgBoxStyle.Critical)
             Return False

@@ -49,16 +49,17 @@ Public Class clsUser
             Dim sSQL As String = "SELECT " & UserColumns & " FROM [User] WHERE "
             Select Case eSearch
                 Case 1
-                    sSQL &= "[ID] = " & lID.ToString
+                    sSQL &= "[ID] = @Value"
                 Case 2
-                    sSQL &= "[Username] = " & dbc.Str2SQL(sCode)
+                    sSQL &= "[Username] = @Value"
                 Case 3
-                    sSQL &= "[Name] = " & dbc.Str2SQL(sDescription)
+                    sSQL &= "[Name] = @Value"
                 Case Else
                     Return False
             End Select
 
-            Dim dtsUser As DataSet = dbc.GetDataSet(sSQL)
+            Dim oValue As Object = If(eSearch = 1, CObj(lID), If(eSearch = 2, CObj(sCode), CObj(sDescription)))
+            Dim dtsUser As DataSet = dbc.GetDataSet(sSQL, New Hashtable From {{"@Value", oValue}})
             If dbc.DatasetIsEmpty(dtsUser) = DBConnector.TrueFalseErrorType.Error Then Throw dbc.GetErrorException
             If dtsUser.Tables(0).Rows.Count <> 1 Then Return False
 
@@ -78,7 +79,7 @@ Public Class clsUser
     Private Shared Function ReadUserRow(ByVal chlHandler As CentralHandlerLibrary.Handler, ByVal lUserID As Long) As DataRow
         Try
             Dim dbc As DBConnector.iDatabaseInterface = chlHandler.DatabaseObject
-            Dim dtsUser As DataSet = dbc.GetDataSet("SELECT " & UserColumns & " FROM [User] WHERE [ID] = " & lUserID.ToString)
+            Dim dtsUser As DataSet = dbc.GetDataSet("SELECT " & UserColumns & " FROM [User] WHERE [ID] = @UserID", New Hashtable From {{"@UserID", lUserID}})
             If dbc.DatasetIsEmpty(dtsUser) = DBConnector.TrueFalseErrorType.Error Then Throw dbc.GetErrorException
             If dtsUser.Tables(0).Rows.Count = 0 Then Return Nothing
             Return dtsUser.Tables(0).Rows(0)

@@ -96,30 +96,31 @@ Public Class clsPricing
                                          ByVal bAllowGeneralRates As Boolean, ByVal bIncludeEnded As Boolean) As TrueFalseErrorType
         Try
             Dim dbc As iDatabaseInterface = chlHandler.DatabaseObject
-            Dim sDate As String = dbc.Date2SQL(typSearch.SearchDate.Date)
+            Dim hshParameters As New Hashtable From {{"@PricingCodeID", typSearch.PricingCodeID}, {"@Date", typSearch.SearchDate.Date}}
             Dim sSQL As String = "SELECT TOP 1 PH.*, ED.[ID] AS ED_ID, ED.[EffectiveDate], ED.[EndDate], ED.[ReviewDate], ED.[UseEndDate], ED.[FixedValue]"
             sSQL &= ", ED.[MinimumValue], ED.[ClaimAmount], ED.[MaximumQty], ED.[MaximumQtyTypeEnum], ED.[SupplierID], ED.[Notes]"
             sSQL &= " FROM [PricingHeader] PH INNER JOIN [PricingEffectiveDate] ED ON ED.[PricingHeaderID] = PH.[ID]"
-            sSQL &= " WHERE PH.[PricingCodeID] = " & typSearch.PricingCodeID
+            sSQL &= " WHERE PH.[PricingCodeID] = @PricingCodeID"
             Dim sMatched As String = "0"
             Dim sUnsearched As String = "0"
             For n As Integer = 1 To 9
                 Dim lValue As Long = typSearch.GetTableID(n)
+                hshParameters("@Table" & n) = lValue
                 Dim sNonZero As String = " + CASE WHEN PH.[PricingTableID_" & n & "] = 0 THEN 0 ELSE 1 END"
                 If lValue = 0 Then
                     sUnsearched &= sNonZero
                 ElseIf bAllowGeneralRates Then
-                    sSQL &= " AND (PH.[PricingTableID_" & n & "] = " & lValue & " OR PH.[PricingTableID_" & n & "] = 0)"
+                    sSQL &= " AND (PH.[PricingTableID_" & n & "] = @Table" & n & " OR PH.[PricingTableID_" & n & "] = 0)"
                     sMatched &= sNonZero
                 Else
-                    sSQL &= " AND PH.[PricingTableID_" & n & "] = " & lValue
+                    sSQL &= " AND PH.[PricingTableID_" & n & "] = @Table" & n
                 End If
             Next
-            sSQL &= If(bExactDate, " AND ED.[EffectiveDate] = ", " AND ED.[EffectiveDate] <= ") & sDate
-            If Not bIncludeEnded Then sSQL &= " AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= " & sDate & ")"
+            sSQL &= If(bExactDate, " AND ED.[EffectiveDate] = @Date", " AND ED.[EffectiveDate] <= @Date")
+            If Not bIncludeEnded Then sSQL &= " AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= @Date)"
             sSQL &= " ORDER BY " & sMatched & " DESC, " & sUnsearched & ", ED.[EffectiveDate] DESC, ED.[ID] DESC"
 
-            Dim dtsData As DataSet = dbc.GetDataSet(sSQL)
+            Dim dtsData As DataSet = dbc.GetDataSet(sSQL, hshParameters)
             Select Case dbc.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.Error
                     Return TrueFalseErrorType.Error
@@ -153,7 +154,7 @@ Public Class clsPricing
                 .SupplierID = LngOf(drwRow("SupplierID"))
                 .Notes = If(IsDBNull(drwRow("Notes")), "", CStr(drwRow("Notes")))
                 .QuantityBreak = New SortedList
-                Dim dtsBreaks As DataSet = dbc.GetDataSet("SELECT * FROM [PricingQuantityBreak] WHERE [PricingEffectiveDateID] = " & .ID & " ORDER BY [QtyFrom], [ID]")
+                Dim dtsBreaks As DataSet = dbc.GetDataSet("SELECT * FROM [PricingQuantityBreak] WHERE [PricingEffectiveDateID] = @ID ORDER BY [QtyFrom], [ID]", New Hashtable From {{"@ID", .ID}})
                 Select Case dbc.DatasetIsEmpty(dtsBreaks)
                     Case TrueFalseErrorType.Error
                         Return TrueFalseErrorType.Error

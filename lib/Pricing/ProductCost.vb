@@ -50,7 +50,7 @@ Public Class clsProductCost
         Dim typCost As New cls_ProductCost With {.ProductID = lProductID, .EffectiveDate = dteDate.Date}
         Try
             Dim dbc As iDatabaseInterface = chlHandler.DatabaseObject
-            Dim dtsData As DataSet = dbc.GetDataSet(GetSQL_ProductCost(lProductID, dteDate, dbc))
+            Dim dtsData As DataSet = ReadProductCost(lProductID, dteDate, dbc)
             Select Case dbc.DatasetIsEmpty(dtsData)
                 Case TrueFalseErrorType.False
                     typCost = Populate(dtsData.Tables(0).Rows(0))
@@ -76,7 +76,7 @@ Public Class clsProductCost
                 Dim lProductID As Long = CLng(dtvParts(i)("ProductID"))
                 If Not dicCache.ContainsKey(lProductID) Then
                     Dim typCost As New cls_ProductCost With {.ProductID = lProductID, .EffectiveDate = dteDate.Date}
-                    Dim dtsData As DataSet = dbc.GetDataSet(GetSQL_ProductCost(lProductID, dteDate, dbc))
+                    Dim dtsData As DataSet = ReadProductCost(lProductID, dteDate, dbc)
                     Select Case dbc.DatasetIsEmpty(dtsData)
                         Case TrueFalseErrorType.False
                             typCost = Populate(dtsData.Tables(0).Rows(0))
@@ -133,9 +133,9 @@ Public Class clsProductCost
         Return sSQL
     End Function
 
-    Private Shared Function GetSQL_ProductCost(ByVal lProductID As Long, ByVal dteDate As Date, ByVal dbc As iDatabaseInterface) As String
-        Return "SELECT TOP 1 * FROM [ProductCost] WHERE [ProductID] = " & lProductID & " AND [EffectiveDate] <= " & dbc.Date2SQL(dteDate.Date) &
-               " ORDER BY [EffectiveDate] DESC, [ID] DESC"
+    Private Shared Function ReadProductCost(ByVal lProductID As Long, ByVal dteDate As Date, ByVal dbc As iDatabaseInterface) As DataSet
+        Return dbc.GetDataSet("SELECT TOP 1 * FROM [ProductCost] WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @Date ORDER BY [EffectiveDate] DESC, [ID] DESC",
+                              New Hashtable From {{"@ProductID", lProductID}, {"@Date", dteDate.Date}})
     End Function
 
     Private Shared Function Populate(ByVal drwRow As DataRow) As cls_ProductCost

@@ -120,9 +120,9 @@ Public Class clsGetPromoPrice
     ''' <summary>The active promotions of this kind of order in force on dtePrice; Nothing on an error, which goes to the handler.</summary>
     Private Shared Function GetPromotions(ByVal bIsSalesOrder As Boolean, ByVal dtePrice As Date, ByVal chlHandler As Handler) As List(Of cls_PromotionPrice)
         Dim dbc As iDatabaseInterface = chlHandler.DatabaseObject
-        Dim sDate As String = dbc.Date2SQL(dtePrice)
-        Dim dtsData As DataSet = dbc.GetDataSet("SELECT * FROM [PromotionPrice] WHERE [Active] = 1 AND [IsSalesOrder] = " & If(bIsSalesOrder, 1, 0) &
-                                                " AND [StartDate] <= " & sDate & " AND ([EndDate] IS NULL OR [EndDate] >= " & sDate & ") ORDER BY [ID]")
+        Dim dtsData As DataSet = dbc.GetDataSet("SELECT * FROM [PromotionPrice] WHERE [Active] = 1 AND [IsSalesOrder] = @IsSalesOrder" &
+                                                " AND [StartDate] <= @Date AND ([EndDate] IS NULL OR [EndDate] >= @Date) ORDER BY [ID]",
+                                                New Hashtable From {{"@IsSalesOrder", If(bIsSalesOrder, 1, 0)}, {"@Date", dtePrice}})
         Dim lstPromotions As New List(Of cls_PromotionPrice)
         Select Case dbc.DatasetIsEmpty(dtsData)
             Case TrueFalseErrorType.Error

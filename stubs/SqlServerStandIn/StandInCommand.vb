@@ -102,6 +102,11 @@ Public Class StandInCommand
         For Each prm As StandInParameter In _prmParameters
             Dim prmSqlite As New SqliteParameter(prm.SqliteName, If(prm.Value, DBNull.Value))
             If prm.DbTypeSet Then prmSqlite.DbType = prm.DbType
+            ' A date goes in as the text that GETDATE and the rewritten date literals give, so that they compare.
+            If TypeOf prm.Value Is DateTime Then
+                prmSqlite.DbType = DbType.String
+                prmSqlite.Value = CDate(prm.Value).ToString(TSqlDates.DateFormat, Globalization.CultureInfo.InvariantCulture)
+            End If
             cmd.Parameters.Add(prmSqlite)
         Next
         If dicVariables IsNot Nothing Then
