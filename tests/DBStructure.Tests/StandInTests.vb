@@ -188,4 +188,24 @@ Public Class StandInTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TableVariableTakesTheOutputOfAnUpdate()
+        ' As clsPackageNumber's reservation: DECLARE @t AS TABLE, UPDATE ... OUTPUT INSERTED.Id INTO @t, SELECT from @t
+        ' (its WMS_PackageNumber table is warehouse's, still to write); with [Code ] and sys.tables as other files send them.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lFirstID As Long = AddParam(typConnection, "PACK", "P1", 1)
+        AddParam(typConnection, "PACK", "P2", 1)
+        Dim hshPack As New Hashtable From {{"@Param", "PACK"}}
+
+        Dim sReserve As String = " declare @mytable as TABLE  (Id int)   UPDATE [Param] SET NumField1 = 2   OUTPUT INSERTED.Id into @myTable" &
+                                 "  where ID = (Select top 1 ID FROM [Param] WHERE [Param] = @Param AND NumField1 = 1 ORDER BY [Code ] ) Select Id from @mytable"
+        Assert.Equal(CStr(lFirstID), Rows(dbc.GetDataTable(sReserve, hshPack)))
+        Assert.Equal(CStr(lFirstID + 1), Rows(dbc.GetDataTable(sReserve, hshPack)))
+        ' None left: nothing is updated and the table variable comes back empty.
+        Assert.Equal("", Rows(dbc.GetDataTable(sReserve, hshPack)))
+        Assert.Equal("Param", Rows(dbc.GetDataTable("SELECT t.name FROM sys.tables AS t INNER JOIN sys.columns c ON t.OBJECT_ID = c.OBJECT_ID WHERE c.name = 'NumField13'")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
