@@ -171,7 +171,7 @@ Public Class StandInTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         AddAutoNumber(typConnection, "COMMON_NUMBER", "CommonNumber", "DocNumber", "J")
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('MFG_JOB_STATUS', 'SCHEDULED', 'SCHEDULED', @Value, 1)", New Hashtable From {{"@Value", CInt(eMFGJobStatus.Scheduled)}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('MFG_JOB_STATUS', 'SCHEDULED', 'SCHEDULED', @Value, 1)", New Hashtable From {{"@Value", CInt(ICS_Enums.MFG_JOB_STATUS.Scheduled)}}))
         Dim lStatusID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('FRAME', 'FRAME')"))
         Dim typJob As New cls_MFG_Job With {.JobNumber = "", .ProductID = dbc.Identity, .Quantity = 1, .OriginalQuantity = 1, .OutstandingQuantity = 1, .StatusID = lStatusID,
