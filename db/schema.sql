@@ -4984,6 +4984,69 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Not
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Notes]) VALUES ('frmCreditorATBListing', 'SELECT [CreditorAgedBalance].[CreditorID], [CreditorAgedBalance].[Balance], [CreditorAgedBalance].[Current], [CreditorAgedBalance].[30Days], [CreditorAgedBalance].[60Days], [CreditorAgedBalance].[90Days], [CreditorAgedBalance].[120Days] FROM (SELECT [Txn].[CreditorID], SUM([Txn].[TransactionAmount]) AS [Balance], SUM(CASE WHEN [Doc].[DocPeriod] > ''%30Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [Current], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%30Days%'' AND [Doc].[DocPeriod] > ''%60Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [30Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%60Days%'' AND [Doc].[DocPeriod] > ''%90Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [60Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%90Days%'' AND [Doc].[DocPeriod] > ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [90Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [120Days] FROM [FMS_CreditorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN (SELECT [T].[DocumentTypeID], [T].[DocumentReferenceID], MIN([P].[GLPeriod]) AS [DocPeriod] FROM [FMS_CreditorTransaction] AS [T] INNER JOIN [FMS_GL_Calendar] AS [P] ON [P].[ID] = [T].[GLPeriodID] GROUP BY [T].[DocumentTypeID], [T].[DocumentReferenceID]) AS [Doc] ON [Doc].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [Doc].[DocumentReferenceID] = [Txn].[DocumentReferenceID] WHERE [TxnPeriod].[GLPeriod] <= ''%Current%'' GROUP BY [Txn].[CreditorID]) AS [CreditorAgedBalance] INNER JOIN [Creditor] ON [Creditor].[ID] = [CreditorAgedBalance].[CreditorID]', '', 'Creditor aged trial balance', 'One row per creditor.')
 GO
+-- The BAS categories (NumField1 holds eBASCategories), the BAS document types (NumField1 holds eBasDocumentType) and
+-- the invoice run types (NumField1 holds eInvoiceRunType); clsBASCategory and clsDebtorBAS_Variables keep their IDs
+-- for the whole process.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G01', 'Total sales', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G02', 'Export sales', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G03', 'Other GST-free sales', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G04', 'Input taxed sales', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G07', 'Adjustments', 7)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G10', 'Capital purchases', 10)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G11', 'Non-capital purchases', 11)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G13', 'Purchases for input taxed sales', 13)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G14', 'Purchases without GST', 14)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G15', 'Private use purchases', 15)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G18', 'Adjustments on purchases', 18)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'MANUAL', 'Manual BAS', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'DINV', 'Debtor invoice', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'CINV', 'Creditor invoice', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'DADJ', 'Debtor adjustment note', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'CADJ', 'Creditor adjustment note', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'BREX', 'Bank reconciliation extra item', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'PP', 'Prompt payment', 6)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'CONS', 'Consignment', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MINV', 'Manual invoice', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MCRN', 'Manual credit note', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'ALL', 'All invoices', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'WMS', 'Warehouse invoice', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'IMS', 'Inventory invoice', 6)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'SO', 'Sales order', 7)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MQTE', 'Manual quote', 8)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MSINV', 'Manual service invoice', 9)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'PCR', 'Purchase credit', 10)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MSCRN', 'Manual service credit note', 11)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'WMSINV', 'Warehouse inventory', 12)
+GO
 -- The supplier invoice types (NumField1 holds e_Creditor_Invoice_Type).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'MAN', 'Manual invoice', 0)
 GO
@@ -4994,6 +5057,79 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'CC', 'Credit card invoice', 4)
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'SRV', 'Service invoice', 5)
+GO
+-- dbo.UpdateDebtorDocumentBalance (clsInvoiceUpdate.AllocateDepositsToInvoice): brings the running balances of one
+-- debtor document's ledger postings up to date, in the order they were recorded: each posting closes at the sum of the
+-- document's postings up to it and opens at that less its own amount.
+CREATE PROCEDURE [dbo].[UpdateDebtorDocumentBalance] @DocumentTypeID INT, @DocumentReferenceID INT
+AS
+BEGIN
+    UPDATE [FMS_DebtorTransaction]
+    SET [ClosingBalanceAmount] = (SELECT SUM([Prior].[TransactionAmount]) FROM [FMS_DebtorTransaction] AS [Prior]
+                                  WHERE [Prior].[DocumentTypeID] = @DocumentTypeID AND [Prior].[DocumentReferenceID] = @DocumentReferenceID
+                                  AND (ISNULL([Prior].[RecordDate], '19000101') < ISNULL([FMS_DebtorTransaction].[RecordDate], '19000101')
+                                       OR (ISNULL([Prior].[RecordDate], '19000101') = ISNULL([FMS_DebtorTransaction].[RecordDate], '19000101')
+                                           AND [Prior].[ID] <= [FMS_DebtorTransaction].[ID])))
+    WHERE [DocumentTypeID] = @DocumentTypeID AND [DocumentReferenceID] = @DocumentReferenceID
+    UPDATE [FMS_DebtorTransaction]
+    SET [OpeningBalanceAmount] = [ClosingBalanceAmount] - [TransactionAmount]
+    WHERE [DocumentTypeID] = @DocumentTypeID AND [DocumentReferenceID] = @DocumentReferenceID
+END
+GO
+-- dbo.GetOpeningBalance (clsGLMonthlyMovement.GetSQL_CurrentBalance): a GL account's opening balance for a GL year,
+-- as the year's movements hold it, in every currency as stored; location 0 takes every location.
+CREATE FUNCTION [dbo].[GetOpeningBalance] (@GLYearID INT, @GLAccountID INT, @GLLocationID INT)
+RETURNS DECIMAL(18,4)
+AS
+BEGIN
+    RETURN ISNULL((SELECT SUM([OpeningBalance]) FROM [FMS_GL_YearlyMovement]
+                   WHERE [GLYearID] = @GLYearID AND [GLAccountID] = @GLAccountID
+                   AND (@GLLocationID = 0 OR [GLLocationID] = @GLLocationID)), 0)
+END
+GO
+-- dbo.GetLocalOpeningBalance (clsGLMonthlyMovement.GetSQL_LocalCurrentBalance): the same in the operating currency, each
+-- currency's opening balance divided by its latest active rate on or before @RateDate (1 when it has none) and rounded to
+-- cents, as the movements beside it are.
+CREATE FUNCTION [dbo].[GetLocalOpeningBalance] (@GLYearID INT, @GLAccountID INT, @GLLocationID INT, @RateDate DATETIME)
+RETURNS DECIMAL(18,4)
+AS
+BEGIN
+    RETURN ISNULL((SELECT SUM(ROUND([Movement].[OpeningBalance]
+                              / ISNULL((SELECT TOP 1 [Rate].[ExchangeRate] FROM [FMS_ExchangeRate] AS [Rate]
+                                        WHERE [Rate].[CurrencyID] = [Movement].[CurrencyID] AND [Rate].[Active] = 1
+                                        AND [Rate].[EffectiveDateTime] <= @RateDate
+                                        ORDER BY [Rate].[EffectiveDateTime] DESC), 1), 2))
+                   FROM [FMS_GL_YearlyMovement] AS [Movement]
+                   WHERE [Movement].[GLYearID] = @GLYearID AND [Movement].[GLAccountID] = @GLAccountID
+                   AND (@GLLocationID = 0 OR [Movement].[GLLocationID] = @GLLocationID)), 0)
+END
+GO
+-- dbo.GetGLAccountBalanceAtDate (clsBankReconciliation.GetAccountBalanceAtDate): a GL account's balance at the end of a
+-- day: the lines on it of every posted journal dated up to that day.
+CREATE FUNCTION [dbo].[GetGLAccountBalanceAtDate] (@GLAccountID INT, @Date DATETIME)
+RETURNS DECIMAL(18,4)
+AS
+BEGIN
+    RETURN ISNULL((SELECT SUM([Line].[Amount]) FROM [FMS_JournalDetail] AS [Line]
+                   INNER JOIN [FMS_JournalHeader] AS [Journal] ON [Journal].[ID] = [Line].[JournalHeaderID]
+                   WHERE [Line].[GL_AccountID] = @GLAccountID AND [Journal].[PostedDate] IS NOT NULL
+                   AND [Journal].[Active] = 1 AND [Journal].[JournalDate] < DATEADD(DAY, 1, @Date)), 0)
+END
+GO
+-- dbo.GetBankAccountBalanceAtDate (clsBankReconciliation.GetAccountBalanceAtDate): a bank account's balance at the end of a
+-- day: its GL account's, at its GL location when it has one.
+CREATE FUNCTION [dbo].[GetBankAccountBalanceAtDate] (@BankAccountID INT, @Date DATETIME)
+RETURNS DECIMAL(18,4)
+AS
+BEGIN
+    RETURN ISNULL((SELECT SUM([Line].[Amount]) FROM [FMS_JournalDetail] AS [Line]
+                   INNER JOIN [FMS_JournalHeader] AS [Journal] ON [Journal].[ID] = [Line].[JournalHeaderID]
+                   INNER JOIN [FMS_BankAccount] AS [Bank] ON [Bank].[GL_AccountID] = [Line].[GL_AccountID]
+                   WHERE [Bank].[ID] = @BankAccountID
+                   AND ([Bank].[GL_LocationID] = 0 OR [Line].[GL_LocationID] = [Bank].[GL_LocationID])
+                   AND [Journal].[PostedDate] IS NOT NULL AND [Journal].[Active] = 1
+                   AND [Journal].[JournalDate] < DATEADD(DAY, 1, @Date)), 0)
+END
 GO
 -- Company information, parent and child companies (shared with services): the operating currency, GST type
 -- and bank account the postings and printouts read; the child companies whose periods must close first.

@@ -28,18 +28,20 @@ Public Class LedgerTests
         Return typConnection.dbcConnector.Identity()
     End Function
 
-    <Fact>
-    Public Sub PostedJournalIsStampedWithABatchAndMovesTheGL()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPeriodID As Long = AddOpenMarch(typConnection)
-        Dim lLocationID As Long = AddLocation(typConnection, "HO")
-        Dim lExpenseID As Long = AddGLAccount(typConnection, "6100")
-        Dim lAccruedID As Long = AddGLAccount(typConnection, "2200")
+    ''' <summary>
+    ''' Saves a general journal of 15 March 2026 moving 250.00 from accrued liabilities (2200) to an expense (6100) at
+    ''' location HO, with the parameters and numbers posting it needs; returns it.
+    ''' </summary>
+    Private Shared Function SaveAccrual(ByVal typConnection As clsConnectionVars, ByRef lPeriodID As Long, ByRef lLocationID As Long, ByRef lExpenseID As Long, ByRef lAccruedID As Long, ByRef lPostedID As Long) As cls_FMS_JournalHeader
+        lPeriodID = AddOpenMarch(typConnection)
+        lLocationID = AddLocation(typConnection, "HO")
+        lExpenseID = AddGLAccount(typConnection, "6100")
+        lAccruedID = AddGLAccount(typConnection, "2200")
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "JNL", eDocumentReferenceType.Journal)
         AddParam(typConnection, "JOURNAL_TYPE", "TAX", eJournalType.TaxJournal)
         Dim lGeneralID As Long = AddParam(typConnection, "JOURNAL_TYPE", "GEN", eJournalType.GeneralJournal)
         AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
-        Dim lPostedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
+        lPostedID = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
         AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "CORRECTING", eJournalReviewProcessStatus.Correcting)
         AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "CORRECTING_POSTED", eJournalReviewProcessStatus.Correcting_Posted)
         AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
@@ -49,6 +51,14 @@ Public Class LedgerTests
         typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.JournalLineNo = 1, .GL_AccountID = lExpenseID, .GL_LocationID = lLocationID, .Amount = 250, .Description = "Expense"},
                                     New cls_FMS_JournalDetail With {.JournalLineNo = 2, .GL_AccountID = lAccruedID, .GL_LocationID = lLocationID, .Amount = -250, .Description = "Accrued"}}
         Assert.True(clsJournalFunction.SaveJournal(typJournal, Nothing, False, ICS_Enums.enumFormOpeningMode.New_Mode, #3/15/2026#, 0, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Return typJournal
+    End Function
+
+    <Fact>
+    Public Sub PostedJournalIsStampedWithABatchAndMovesTheGL()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID As Long
+        Dim typJournal As cls_FMS_JournalHeader = SaveAccrual(typConnection, lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID)
 
         Dim dtlJournals As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID], [JournalNo] FROM [FMS_JournalHeader]")
         Assert.True(clsJournalPosting.PostJournal(dtlJournals, typConnection), typConnection.chlHandler.GetMessageHistory())
@@ -183,6 +193,46 @@ Public Class LedgerTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorJournal] ([JournalNo], [GLPeriodID], [JournalUpdated], [IsDistributed]) VALUES ('CJ0001', @PeriodID, 1, 0)", colParameters))
         Assert.False(clsGL_CalendarFunction.IsOKToCloseGLPeriod(typPeriod, typConnection))
         Assert.Contains("frmGLPeriodClose_13", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AccountBalanceAtADateCountsThePostedJournalsUpToThatDay()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID As Long
+        SaveAccrual(typConnection, lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID)
+        Assert.True(clsBankAccount.InsertFMS_BankAccount(New cls_FMS_BankAccount With {.Code = "CLR", .Description = "Clearing", .GL_AccountID = lAccruedID, .GL_LocationID = lLocationID}, typConnection))
+        Dim lBankID As Long = typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_BankAccount]").Rows(0)(0)
+        ' Nothing counts before the journal is posted.
+        Assert.Equal(0D, clsBankReconciliation.GetAccountBalanceAtDate(#3/31/2026#, 0, 0, lExpenseID, typConnection))
+        Assert.True(clsJournalPosting.PostJournal(typConnection.dbcConnector.GetDataTable("SELECT [ID], [JournalNo] FROM [FMS_JournalHeader]"), typConnection))
+
+        Assert.Equal(250D, clsBankReconciliation.GetAccountBalanceAtDate(#3/15/2026#, 0, 0, lExpenseID, typConnection))
+        Assert.Equal(0D, clsBankReconciliation.GetAccountBalanceAtDate(#3/14/2026#, 0, 0, lExpenseID, typConnection))
+        Assert.Equal(-250D, clsBankReconciliation.GetAccountBalanceAtDate(#3/31/2026#, 0, 0, lAccruedID, typConnection))
+        ' A bank account's balance is its GL account's at its location.
+        Assert.Equal(-250D, clsBankReconciliation.GetAccountBalanceAtDate(#3/31/2026#, lBankID, 0, 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CurrentBalanceOfABalanceSheetAccountAddsTheYearsOpeningBalance()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddOpenMarch(typConnection)
+        Dim typPeriod As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(" WHERE [ID] = " & lPeriodID, typConnection)
+        Dim lLocationID As Long = AddLocation(typConnection, "HO")
+        Dim lBalanceTypeID As Long = AddParam(typConnection, "GL_ACCOUNT_TYPE", "BAL", 1)
+        Dim lBankID As Long = AddGLAccount(typConnection, "1000", lBalanceTypeID)
+        Dim lSalesID As Long = AddGLAccount(typConnection, "4000", AddParam(typConnection, "GL_ACCOUNT_TYPE", "PL", 2))
+        ' Both open the year at 900 and move 100 in March.
+        For Each lAccountID As Long In {lBankID, lSalesID}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_YearlyMovement] ([GLYearID], [GLAccountID], [GLLocationID], [OpeningBalance]) VALUES (@YearID, @AccountID, @LocationID, 900)",
+                                                           New Hashtable From {{"@YearID", typPeriod.YearID}, {"@AccountID", lAccountID}, {"@LocationID", lLocationID}}))
+            Assert.True(typConnection.dbcConnector.ExecSQL(clsGLMonthlyMovement.GetSQL_Save_MonthlyMovement(New cls_FMS_GL_MonthlyMovement With {.GLAccountID = lAccountID, .GLLocationID = lLocationID, .GLPeriodID = lPeriodID, .MTDMovementAmount = 100}, typConnection)))
+        Next
+
+        Assert.Equal(1000D, CDec(typConnection.dbcConnector.GetDataTable(clsGLMonthlyMovement.GetSQL_CurrentBalance(lBankID, typPeriod, lLocationID, typConnection)).Rows(0)("AccountBalance")))
+        Assert.Equal(100D, CDec(typConnection.dbcConnector.GetDataTable(clsGLMonthlyMovement.GetSQL_CurrentBalance(lSalesID, typPeriod, lLocationID, typConnection)).Rows(0)("AccountBalance")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class

@@ -41,8 +41,8 @@ Public Class TaxTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typYear As cls_FMS_BAS_Year = AddBASQuarter(typConnection)
         AddAutoNumber(typConnection, "MANUAL_BAS", "FMS_BAS_ManualEntry", "BASNo", "MB")
-        Dim lG11ID As Long = AddParam(typConnection, "BAS_CATEGORY", "G11", 1)
-        Dim lManualDocID As Long = AddParam(typConnection, "BAS_DOCUMENT_TYPE", "MANUAL", 0)
+        Dim lG11ID As Long = clsBASCategory.GetBASCategoryID(eBASCategories.G11, typConnection)
+        Dim lManualDocID As Long = clsParamVar.GetClass(typConnection, "BAS_DOCUMENT_TYPE", ManageParameters.ReturnTypes.Code, "MANUAL").ID
         Dim typEntry As New cls_FMS_BAS_ManualEntry With {.BASPeriodID = typYear.BAS_Calendar(2).ID, .BASCategoryID = lG11ID, .DocTypeID = lManualDocID,
             .DocNo = "R-77", .DocDate = #3/9/2026#, .RefCode = "OFF", .RefName = "Office Supplies", .Description = "Stationery",
             .GrossAmount = 110, .NetAmount = 100, .GSTAmount = 10}
