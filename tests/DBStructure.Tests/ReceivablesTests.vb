@@ -223,4 +223,46 @@ Public Class ReceivablesTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub UpdatedInvoiceEntersTheDebtorsLedgerAndItsTaxTheBAS()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBASYear As cls_FMS_BAS_Year = TaxTests.AddBASQuarter(typConnection)
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "CRN", eDocumentReferenceType.Credit)
+        Dim lInvoiceTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
+        For Each iRecordType As Integer In {1, 2, 4, 5}
+            AddParam(typConnection, "INVOICE_RECORD_TYPE", "RT" & iRecordType, iRecordType)
+        Next
+        AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ABN]) VALUES ('D001', 'Acme Stores', '51 824 753 556')"))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
+        typInvoice.CustID = lDebtorID
+        typInvoice.Type_InvCred = clsParamVar.GetClass(typConnection, "INVOICE_RECORD_TYPE", ManageParameters.ReturnTypes.Code, "RT1").ID
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+
+        Assert.True(clsInvoiceUpdate.GenerateInvoiceUpdate(New List(Of Long) From {typInvoice.ID}, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_FMS_InvoiceHeader = clsInvoiceHeader.GetFMS_InvoiceHeader(typInvoice.ID, typConnection)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.InvoiceUpdated)
+        Dim rowLedger As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID], [TransactionTypeID], [TransactionAmount], [ClosingBalanceAmount], [GLPeriodID] FROM [FMS_DebtorTransaction] WHERE [DebtorID] = " & lDebtorID).Rows)
+        Assert.Equal(lInvoiceDocTypeID, CLng(rowLedger("DocumentTypeID")))
+        Assert.Equal(lInvoiceTxnTypeID, CLng(rowLedger("TransactionTypeID")))
+        Assert.Equal(110D, CDec(rowLedger("ClosingBalanceAmount")))
+        Assert.Equal(lPeriodID, CLng(rowLedger("GLPeriodID")))
+        Assert.Equal(110.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        ' The invoice's sales and tax go into the BAS period of its date.
+        Dim typBAS As cls_FMS_BAS_Detail = clsBASDetail.GetFMS_BAS_Detail(clsDebtorBAS_Variables.lBASDocTypeID_Invoice, typInvoice.ID, typConnection)
+        Assert.Equal(typBASYear.BAS_Calendar(2).ID, typBAS.BASPeriodID)
+        Assert.Equal(clsBASCategory.GetBASCategoryID(eBASCategories.G01, typConnection), typBAS.BASCategoryID)
+        Assert.Equal(110.0, typBAS.GrossAmount)
+        Assert.Equal(10.0, typBAS.GSTAmount)
+        Assert.Equal("51 824 753 556", typBAS.ABN)
+        ' The update reports what it posted, and nothing else.
+        Assert.Equal(1, typConnection.chlHandler.GetMessageHistory().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+        Assert.Contains("clsInvoiceUpdate_18", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -2,7 +2,7 @@
 Public Class TaxTests
 
     ''' <summary>
-    ''' Saves BAS year 2026 with three open monthly periods, January to March, through clsBAS_Calendar.InsertCalendar;
+    ''' Saves BAS year 2026 with three open monthly periods, January to March, through clsBAS_Calendar.InsertCalendar, read back with their IDs;
     ''' the BAS_PERIOD_STATUS parameters (open, closed) come first. Returns the year.
     ''' </summary>
     Friend Shared Function AddBASQuarter(ByVal typConnection As clsConnectionVars) As cls_FMS_BAS_Year
@@ -13,6 +13,7 @@ Public Class TaxTests
                                 New cls_FMS_BAS_Calendar With {.BASPeriod = "202602", .PeriodName = "February", .PeriodShortName = "Feb", .PeriodStartDate = #2/1/2026#, .PeriodEndDate = #2/28/2026#, .PeriodStatusID = lOpenID},
                                 New cls_FMS_BAS_Calendar With {.BASPeriod = "202603", .PeriodName = "March", .PeriodShortName = "Mar", .PeriodStartDate = #3/1/2026#, .PeriodEndDate = #3/31/2026#, .PeriodStatusID = lOpenID}}
         Assert.True(clsBAS_Calendar.InsertCalendar(typYear, typConnection), typConnection.chlHandler.GetMessageHistory())
+        typYear.BAS_Calendar = clsBAS_Calendar.GetFMS_BAS_CalendarByYearID(typYear.ID, typConnection).OrderBy(Function(typPeriod) typPeriod.PeriodStartDate).ToArray()
         Return typYear
     End Function
 
