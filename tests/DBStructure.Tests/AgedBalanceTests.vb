@@ -65,4 +65,21 @@ Public Class AgedBalanceTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CreditorsMovementsOfAPeriodAreReadByItsName()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicPeriods As Dictionary(Of String, Long) = AddPeriods(typConnection)
+        Dim colParameters As New Hashtable From {{"@March", dicPeriods("202603")}, {"@February", dicPeriods("202602")}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorMonthlyMovement] ([CreditorID], [GLPeriodID], [MTDInvoices], [MTDPayments], [MTDCredits]) VALUES (5, @March, 500, -300, -20)", colParameters))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorMonthlyMovement] ([CreditorID], [GLPeriodID], [MTDInvoices]) VALUES (5, @February, 90)", colParameters))
+
+        Dim typMovement As cls_CreditorMonthlyMovement = clsCreditorTransaction.GetMTDMovements(5, "202603", typConnection)
+
+        Assert.Equal(500.0, typMovement.MTDInvoices)
+        Assert.Equal(-300.0, typMovement.MTDPayments)
+        Assert.Equal(-20.0, typMovement.MTDCredits)
+        Assert.Equal(90.0, clsCreditorTransaction.GetMTDMovements(5, "202602", typConnection).MTDInvoices)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

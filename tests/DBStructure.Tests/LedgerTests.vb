@@ -114,6 +114,9 @@ Public Class LedgerTests
         Assert.Equal("Repairs", typChild.AccountName)
         Assert.Equal(typParent.ID, typChild.ParentID)
         Assert.Equal(DBConnector.YesNoType.Yes, typChild.IsDetailAccount)
+        ' The active chart comes back keyed by position.
+        Dim lstChart As SortedList = clsAccount.GetAccounts(typConnection)
+        Assert.Equal("Repairs", CType(lstChart(2), cls_FMS_Account).AccountName)
         ' Deleting the parent deactivates it.
         typParent._IsDeleted = True
         Assert.True(clsAccount.SaveAccounts(New SortedList From {{1, typParent}}, New cls_CompanyParent, typConnection))
