@@ -238,4 +238,34 @@ Public Class LedgerTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub GLMatrixFindsTheAccountAndLocationSetForAWarehouse()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLocationID As Long = AddLocation(typConnection, "MEL")
+        Dim lStockID As Long = AddGLAccount(typConnection, "1300")
+        Dim lMatrixNameID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "STOCK", 1)
+        Dim lWarehouseTableID As Long = AddParam(typConnection, "MATRIX_TABLE", "WAREHOUSE", 1)
+        Dim typMatrix As New cls_GLMatrix
+        With typMatrix.GLMatrix
+            .GLMatrixCodeID = lMatrixNameID
+            .GLMatrixTableTypeID_1 = lWarehouseTableID
+            .GLMatrixTableID_1 = 4
+            .GLMatrixDetail = New cls_GLMatrixDetail With {.AccountID = lStockID, .LocationID = lLocationID}
+        End With
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsGLMatrix.InsertGLMatrix(typMatrix, typConnection)), typConnection.chlHandler.GetMessageHistory())
+
+        ' A search for warehouse 4's entry, whatever its account, location and cost centre.
+        Dim typSearch As New cls_GLMatrixHeader With {.GLMatrixCodeID = lMatrixNameID, .GLMatrixTableTypeID_1 = lWarehouseTableID, .GLMatrixTableID_1 = 4}
+        typSearch.GLMatrixDetail = New cls_GLMatrixDetail With {.AccountID = -1, .LocationID = -1, .CostCentreID = -1}
+        Dim typFound As cls_GLMatrixHeader = clsGLMatrix.GetGLMatrix(typSearch, typConnection)
+        Assert.True(typFound.ID > 0)
+        Assert.Equal(lStockID, typFound.GLMatrixDetail.AccountID)
+        Assert.Equal(lLocationID, typFound.GLMatrixDetail.LocationID)
+        ' Warehouse 5 has no entry.
+        typSearch = New cls_GLMatrixHeader With {.GLMatrixCodeID = lMatrixNameID, .GLMatrixTableTypeID_1 = lWarehouseTableID, .GLMatrixTableID_1 = 5}
+        typSearch.GLMatrixDetail = New cls_GLMatrixDetail With {.AccountID = -1, .LocationID = -1, .CostCentreID = -1}
+        Assert.Equal(0L, clsGLMatrix.GetGLMatrix(typSearch, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
