@@ -265,4 +265,26 @@ Public Class ReceivablesTests
         Assert.Contains("clsInvoiceUpdate_18", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ReplacementInvoiceIsLinkedWithTheInvoiceItReplaces()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        Dim typOriginal As cls_FMS_InvoiceHeader = NewInvoice()
+        Assert.True(clsInvoice.SaveInvoice(typOriginal, typConnection))
+        Dim typReplacement As cls_FMS_InvoiceHeader = NewInvoice()
+        Assert.True(clsInvoice.SaveInvoice(typReplacement, typConnection))
+        Dim lReasonID As Long = AddParam(typConnection, "REPLACEMENT_REASON", "PRICE", 1)
+        Dim typDetail As New cls_FMS_ReplacementDetail With {.InvoiceID = typReplacement.ID, .OrigInvoiceID = typOriginal.ID, .ReasonID = lReasonID}
+
+        Assert.True(clsFMS_ReplacementDetail.InsertFMS_ReplacementDetail(typDetail, typConnection))
+
+        Dim typRead As cls_FMS_ReplacementDetail = clsFMS_ReplacementDetail.GetFMS_ReplacementDetail(typDetail.ID, typConnection, True)
+        Assert.Equal(typOriginal.ID, typRead.OrigInvoiceID)
+        Assert.Equal("INV0002", typRead._ReplInvoiceNo)
+        Assert.Equal(Today, typRead.ReplacementDate.Date)
+        ' Both invoices point at the replacement.
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_InvoiceHeader] WHERE [ReplacementDetailID] = " & typDetail.ID).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
