@@ -63,8 +63,8 @@ Public Class clsOdometerReading
             Dim clsThisFleetFirst As cls_TMS_OdometerReading
             Dim bSkipTyreUpdate As Boolean = False
 
-            ' Reading types with descriptions 8 or 9 never push their value to the tyre odometers.
-            Select Case clsParamVar.GetEnum(typConnection, "ODOMETER_READ_TYPE", typTMS_OdometerReading.TypeID, ManageParameters.ReturnTypes.Description, False)
+            ' Reading types with NumField1 8 or 9 never push their value to the tyre odometers.
+            Select Case clsParamVar.GetEnum(typConnection, "ODOMETER_READ_TYPE", typTMS_OdometerReading.TypeID, ManageParameters.ReturnTypes.NumField1, False)
                 Case 8, 9
                     bSkipTyreUpdate = True
             End Select
@@ -115,10 +115,10 @@ Public Class clsOdometerReading
                 End If
                 sSQL += " END" & vbNewLine
                 ' This sits outside the BEGIN/END block, so any confirmed reading whose type
-                ' matches description 3 refreshes the fleet km-per-litre, even if it is not the
+                ' has NumField1 3 refreshes the fleet km-per-litre, even if it is not the
                 ' highest.
                 If typTMS_OdometerReading.Confirmed = DBConnector.YesNoType.Yes Then
-                    If typTMS_OdometerReading.TypeID = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", 3, ManageParameters.ReturnTypes.Description, False) Then
+                    If typTMS_OdometerReading.TypeID = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", 3, ManageParameters.ReturnTypes.NumField1, False) Then
                         sSQL += clsFleet.GetSQL_Update_FleetAverageKMPerLitre(typTMS_OdometerReading.FleetID, typConnection) & vbNewLine
                     End If
                 End If
@@ -189,8 +189,8 @@ Public Class clsOdometerReading
             End If
 
             typOdometerReading = New cls_TMS_OdometerReading
-            lType = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", 4, ManageParameters.ReturnTypes.Description, False)
-            ' Each manifest has at most one reading, keyed by ReferenceID and the description-4
+            lType = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", 4, ManageParameters.ReturnTypes.NumField1, False)
+            ' Each manifest has at most one reading, keyed by ReferenceID and the NumField1-4
             ' type. Repeat calls therefore update that reading rather than adding another. When
             ' none exists, the returned object has ID 0.
             typOdometerReading = clsOdometerReading.GetTMS_OdometerReading("WHERE ReferenceID = " & typManifest.ID & " AND TypeID = " & lType, typConnection)
@@ -336,7 +336,7 @@ Public Class clsOdometerReading
                 End If
                 sSQL += " END"
                 If typTMS_OdometerReading.Confirmed = DBConnector.YesNoType.Yes Then
-                    If typTMS_OdometerReading.TypeID = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", 3, ManageParameters.ReturnTypes.Description, False) Then
+                    If typTMS_OdometerReading.TypeID = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", 3, ManageParameters.ReturnTypes.NumField1, False) Then
                         sSQL += clsFleet.GetSQL_Update_FleetAverageKMPerLitre(typTMS_OdometerReading.FleetID, typConnection) & vbNewLine
                     End If
                 End If

@@ -38,7 +38,7 @@ Public Class clsTMS_ManifestFleet
                         typNew_TMS_ManifestFleet.Consignments = CType(.Item("Consignments"), Integer)
                         ' VehicleType exists only in the result of GetSQL_TMS_ManifestFleet;
                         ' datasets from other queries fail here.
-                        typNew_TMS_ManifestFleet._VehicleType = CType(.Item("VehicleType"), String)
+                        typNew_TMS_ManifestFleet._VehicleType = .Item("VehicleType").ToString
 
                     End With
 

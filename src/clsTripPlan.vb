@@ -22,12 +22,12 @@ Public Class clsTripPlan
         Dim drwDataRow As DataRow
         Dim eErrorType As DBConnector.TrueFalseErrorType
         Try
-            ' DatasetIsEmpty returns No_Error when rows exist. For an empty result no case
+            ' DatasetIsEmpty returns False when rows exist. For an empty result no case
             ' matches, and the blank object is returned with no message.
             eErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
             Select Case eErrorType
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     drwDataRow = dtsDataset.Tables(0).Rows(lRow)
 
                     typTMS_TripPlan.ID = drwDataRow.Item("ID")
@@ -191,7 +191,7 @@ Public Class clsTripPlan
                 ' it was. Only a query error stops it.
                 If etType = DBConnector.TrueFalseErrorType.Error Then
                     bFoundError = False
-                ElseIf etType = DBConnector.TrueFalseErrorType.True Then
+                ElseIf etType = DBConnector.TrueFalseErrorType.False Then
                     typTMS_TripPlan.TripPlanNo = dtsTripPlan.Tables(0).Rows(0).Item("TripPlanNo").ToString
                 End If
             End If
@@ -365,10 +365,10 @@ Public Class clsTripPlan
             sSQL = sSQL & " AND TMS_TripPlan.StatusID = " & clsTripPlanStatusVar.GetValue(eTripPlanStatus.Proposed, typConnection, CType(6, ManageParameters.ReturnTypes))
 
             dtsTrips = typConnection.dbcConnector.GetDataSet(sSQL)
-            ' DatasetIsEmpty reports an empty result as Record_Found. That branch does nothing,
+            ' DatasetIsEmpty reports an empty result as True. That branch does nothing,
             ' and Case Else handles the rows.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTrips)
-                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
 
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -538,17 +538,17 @@ Public Class clsTripPlan
             sSQL = sSQL & " )"
 
             dtsTripPlan = typConnection.dbcConnector.GetDataSet(sSQL)
-            ' DatasetIsEmpty returns Record_Found for an empty result, which means no clash.
-            ' No_Error means a clashing row was found.
+            ' DatasetIsEmpty returns True for an empty result, which means no clash.
+            ' False means a clashing row was found.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTripPlan)
-                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
                     Return True
 
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("clsTripPlan_1", MsgBoxStyle.Exclamation, dtsTripPlan.Tables(0).Rows(0).Item("TripPlanNo").ToString)
                     Return False
 
@@ -616,7 +616,7 @@ Public Class clsTripPlan
 
             dtsTrip = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTrip)
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     drwTrip = dtsTrip.Tables(0).Rows(0)
                     GetManifestTripDetails.ID = drwTrip("ID")
                     GetManifestTripDetails.TripPlanNo = drwTrip("TripPlanNo").ToString
@@ -947,7 +947,7 @@ Public Class clsTripPlan
             dtsTripPlan = typConnection.dbcConnector.GetDataSet(sSQL)
             etType = typConnection.dbcConnector.DatasetIsEmpty(dtsTripPlan)
             Select Case etType
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     ' The stored status must still be the one the caller saw. If the row is
                     ' missing, this check passes and the UPDATE below matches nothing.
                     If dtsTripPlan.Tables(0).Rows(0).Item("StatusID") <> lExistStatusID Then
@@ -968,11 +968,11 @@ Public Class clsTripPlan
                 dtsTripPlan = typConnection.dbcConnector.GetDataSet(sSQL)
                 etType = typConnection.dbcConnector.DatasetIsEmpty(dtsTripPlan)
                 Select Case etType
-                    Case DBConnector.TrueFalseErrorType.True
+                    Case DBConnector.TrueFalseErrorType.False
                         typConnection.chlHandler.MLMsg_Handler("clsTripPlan_2", MsgBoxStyle.Exclamation)
                         Return False
 
-                    Case DBConnector.TrueFalseErrorType.False
+                    Case DBConnector.TrueFalseErrorType.True
                     Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         Return False
@@ -1060,11 +1060,11 @@ Public Class clsTripPlan
                     chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, chlHandler.DatabaseObject.GetErrorException, MsgBoxStyle.Critical)
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
                     ' Record not found ...
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     ' return code and description to calling function ...
                     ' only populate this object IF only 1 record is found
                     If dtsRsVehType.Tables(0).Rows.Count > 1 Then

@@ -392,9 +392,9 @@ End Class
 Public Class clsPricingConsignment
     Inherits Pricing.Consignment
 
-    Public Sub New()
+    Public Sub New(ByVal typConnection As clsConnectionVars)
 
-        MyBase.New(Nothing)
+        MyBase.New(typConnection.chlHandler)
 
     End Sub
 

@@ -15,14 +15,14 @@ Public Class PricingTests
     End Function
 
     ''' <summary>A pricing code keyed by debtor (line 1) and charge zone (line 2), with how-to-apply on line 3.</summary>
-    Private Shared Function AddCode(dbc As iDatabaseInterface, sCode As String) As Long
+    Friend Shared Function AddCode(dbc As iDatabaseInterface, sCode As String) As Long
         Dim lDebtor As Long = AddParam(dbc, "PRICING_TABLE", "DEBTOR", ", [NumField1]", ", " & CInt(enumPricingTableType.Debtor))
         Dim lZone As Long = AddParam(dbc, "PRICING_TABLE", "ZONE", ", [NumField1]", ", " & CInt(enumPricingTableType.Charge_Zone))
         Dim lApply As Long = AddParam(dbc, "PRICING_TABLE", "APPLY", ", [NumField1]", ", " & CInt(enumPricingTableType.PRICING_HEADER))
         Return AddParam(dbc, "PRICING_CODE", sCode, ", [NumField1], [NumField2], [NumField3]", ", " & lDebtor & ", " & lZone & ", " & lApply)
     End Function
 
-    Private Shared Sub SavePrice(chlHandler As Handler, lCodeID As Long, lDebtorID As Long, lZoneID As Long, dteFrom As Date, decValue As Decimal,
+    Friend Shared Sub SavePrice(chlHandler As Handler, lCodeID As Long, lDebtorID As Long, lZoneID As Long, dteFrom As Date, decValue As Decimal,
                                  Optional dteEnd As Date = Nothing, Optional lApplyID As Long = 0, Optional decBreaks() As Decimal = Nothing)
         Dim typPricing As New cls_Pricing
         With typPricing.Pricing

@@ -86,9 +86,8 @@ Public Class TransportTests
     Public Sub FleetOdometerFollowsOnlyConfirmedReadings()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'FLEET', 'Fleet', 'Fleet', 'FleetNo', 'T', '', 3, 1)"))
-        ' Reading types keep their number in Description; 1 is a reading taken by hand.
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('ODOMETER_READ_TYPE', 'MANUAL', '1')"))
-        Dim lManualID As Long = typConnection.dbcConnector.Identity
+        ' Reading types keep their number in NumField1; 1 is a reading taken by hand.
+        Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
 
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
@@ -162,6 +161,62 @@ Public Class TransportTests
         Assert.False(clsDriver.IsExist_Driver("E042", typConnection, typDriver.ID))
         Assert.True(clsDriver.IsDriverCasual(typDriver.ID, typConnection))
         Assert.False(clsDriver.IsDriverCasual(clsDriver.GetTMS_Driver(" WHERE [EmployeeNo] = 'E043'", typConnection).ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FuelTransactionsMoveTheOdometerAndGiveKilometresPerLitre()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "FLEET", "Fleet", "FleetNo", "T")
+        TestDatabase.AddAutoNumber(typConnection, "FUEL_TRANSACTION", "TMS_FuelTransaction", "TransNumber", "F")
+        Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
+        ' Readings taken with fuel are of the type whose NumField1 is 3.
+        TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "FUEL", 3)
+        Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
+        Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
+        ' The caller gives each transaction its status and the cancelled status that earlier fills are checked against.
+        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "ENTERED", 1)
+        Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "CANCELLED", 2)
+
+        Assert.True(clsFuelTransaction.InsertTMS_FuelTransaction(New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(1), .IndicatedOdomKms = 1500, .ActualOdomKms = 1500, .Litres = 50, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}, typConnection))
+        Dim typSecond As New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(2), .IndicatedOdomKms = 2000, .ActualOdomKms = 2000, .Litres = 40, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}
+        Assert.True(clsFuelTransaction.InsertTMS_FuelTransaction(typSecond, typConnection))
+
+        Dim typRead As cls_TMS_FuelTransaction = clsFuelTransaction.GetTMS_FuelTransaction(typSecond.ID, typConnection)
+        Assert.Equal("F0002", typRead.TransNumber)
+        Assert.Equal(500, typRead.DistanceTravelled)
+        Dim typFleetRead As cls_Fleet = clsFleet.GetFleet(typFleet.ID, typConnection)
+        Assert.Equal(2000L, typFleetRead.OdometerActual)
+        ' 500 km since the fuel before, on the last fill's 40 litres.
+        Assert.Equal(12.5, typFleetRead.AverageKMLitre)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentPricingGivesTheCubicWeight()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The CUBIC pricing code's general rate: 250 kg charged a cubic metre.
+        PricingTests.SavePrice(typConnection.chlHandler, PricingTests.AddCode(typConnection.dbcConnector, "CUBIC"), 0, 0, #1/1/2024#, 250D)
+
+        Assert.Equal(500D, New clsPricingConsignment(typConnection).GetCubicConversion(7, #2/1/2024#, 2D, 3, False))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestFleetWithoutAVehicleTypeIsReadWhole()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T001', 'ABC123')"))
+        Dim lFleetID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber]) VALUES ('M1')"))
+        Dim typFleet As New cls_TMS_ManifestFleet With {.ManifestID = dbc.Identity, .FleetID = lFleetID, .Weight = 1200, .Consignments = 3}
+        Assert.True(clsTMS_ManifestFleet.InsertTMS_ManifestFleet(typFleet, typConnection))
+
+        Dim typRead As cls_TMS_ManifestFleet = clsTMS_ManifestFleet.GetTMS_ManifestFleet(" WHERE [TMS_ManifestFleet].[ID] = " & typFleet.ID, typConnection)
+
+        Assert.Equal(1200.0, typRead.Weight)
+        Assert.Equal(3, typRead.Consignments)
+        Assert.Equal("", typRead._VehicleType)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -1,0 +1,76 @@
+''' <summary>Drivers' fatigue: trip plans and their lines, the fatigue rules and the checks of diaries and plans against them, on the stand-in database.</summary>
+Public Class FatigueTests
+
+    ''' <summary>
+    ''' The TRIP_PLAN_STATUS rows (NumField1 the status), the AUTO_NUMBER that numbers trip plans, a
+    ''' time zone ten hours ahead of UTC and a driver; returns the time zone's ID. The statuses are
+    ''' seeded first, so their IDs are the same in every test (clsTripPlanStatusVar keeps them).
+    ''' </summary>
+    Private Shared Function SeedTripPlanning(ByVal typConnection As clsConnectionVars, ByRef lDriverID As Long) As Long
+        For Each eStatus As eTripPlanStatus In {eTripPlanStatus.Cancelled, eTripPlanStatus.Proposed, eTripPlanStatus.InTransit, eTripPlanStatus.Completed, eTripPlanStatus.Finalised}
+            TestDatabase.AddParam(typConnection, "TRIP_PLAN_STATUS", eStatus.ToString.ToUpper, eStatus)
+        Next
+        TestDatabase.AddAutoNumber(typConnection, "TRIP_PLAN", "TMS_TripPlan", "TripPlanNo", "TP")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TimeZone] ([Code], [Description], [TimeZoneID], [Offset], [DSTUsedFlag]) VALUES ('QLD', 'Brisbane', 'E. Australia Standard Time', 10, 0)"))
+        Dim lTimeZoneID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Driver] ([EmployeeNo], [Name]) VALUES ('E042', 'Sam Jones')"))
+        lDriverID = typConnection.dbcConnector.Identity
+        Return lTimeZoneID
+    End Function
+
+    Private Shared Function NewTripPlan(ByVal typConnection As clsConnectionVars, ByVal lDriverID As Long, ByVal lTimeZoneID As Long, ByVal dteStart As Date, ByVal dteFinish As Date) As cls_TMS_TripPlan
+        Dim typPlan As New cls_TMS_TripPlan With {.DriverID = lDriverID, .TimeZoneID = lTimeZoneID, ._DriverTimeZoneID = lTimeZoneID, .EstStartDateTime = dteStart, .EstFinishDateTime = dteFinish, .Notes = "Brisbane to Rockhampton",
+            .StatusID = CLng(clsTripPlanStatusVar.GetValue(eTripPlanStatus.Proposed, typConnection, ManageParameters.ReturnTypes.ID))}
+        typPlan.PlanLines.Add(New cls_TMS_TripPlanEstLine With {.LineTime = dteStart, .Location = "Depot"})
+        typPlan.PlanLines.Add(New cls_TMS_TripPlanEstLine With {.LineTime = dteStart.AddHours(5), .Location = "Gympie", .BreakLength = 0.5})
+        Return typPlan
+    End Function
+
+    <Fact>
+    Public Sub TripPlanIsNumberedKeptInUtcAndAClashingPlanIsRefused()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDriverID As Long
+        Dim lTimeZoneID As Long = SeedTripPlanning(typConnection, lDriverID)
+        Dim typPlan As cls_TMS_TripPlan = NewTripPlan(typConnection, lDriverID, lTimeZoneID, #3/2/2026 6:00#, #3/2/2026 18:00#)
+
+        Assert.True(clsTripPlan.InsertTMS_TripPlan(typPlan, typConnection))
+        Assert.Equal("TP0001", typPlan.TripPlanNo)
+        ' Read back as stored: 06:00 in Brisbane is 20:00 UTC the day before.
+        Dim typRead As cls_TMS_TripPlan = clsTripPlan.GetTMS_TripPlan(typPlan.ID, typConnection, True)
+        Assert.Equal("TP0001", typRead.TripPlanNo)
+        Assert.Equal(#3/1/2026 20:00#, typRead.EstStartDateTime)
+        Assert.Equal("Brisbane to Rockhampton", typRead.Notes)
+        Assert.Equal(2L, CLng(typConnection.dbcConnector.GetDataSet("SELECT COUNT(*) FROM [TMS_TripPlanEstLine] WHERE [TripPlanID] = " & typPlan.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' A second plan for the same driver starting inside the first is refused, naming the first.
+        Assert.False(clsTripPlan.InsertTMS_TripPlan(NewTripPlan(typConnection, lDriverID, lTimeZoneID, #3/2/2026 12:00#, #3/2/2026 20:00#), typConnection))
+        Assert.Contains("clsTripPlan_1: TP0001", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataSet("SELECT COUNT(*) FROM [TMS_TripPlan]").Tables(0).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub TripPlanActualLinesAreKeptInUtcAndUpdatedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDriverID As Long
+        Dim lTimeZoneID As Long = SeedTripPlanning(typConnection, lDriverID)
+        Dim typPlan As cls_TMS_TripPlan = NewTripPlan(typConnection, lDriverID, lTimeZoneID, #3/2/2026 6:00#, #3/2/2026 18:00#)
+        Assert.True(clsTripPlan.InsertTMS_TripPlan(typPlan, typConnection))
+        Dim typLine As New cls_TMS_TripPlanActLine With {.TripPlanID = typPlan.ID, .LineTime = #3/2/2026 6:15#, .Location = "Depot", .Odometer = 120500, .Notes = "Left late", .PreTripAnswerID = 9}
+
+        Assert.True(clsTripPlanActLine.SaveTripPlanActLines(New List(Of cls_TMS_TripPlanActLine) From {typLine}, lTimeZoneID, typConnection))
+        Dim typRead As cls_TMS_TripPlanActLine = clsTripPlanActLine.GetTMS_TripPlanActLine(" WHERE [TMS_TripPlanActLine].[TripPlanID] = " & typPlan.ID, typConnection, True)
+        Assert.Equal(#3/1/2026 20:15#, typRead.LineTime)
+        Assert.Equal(120500L, typRead.Odometer)
+        Assert.Equal(9L, typRead.PreTripAnswerID)
+        ' A line read back raw, with its ID, is saved back raw over itself.
+        typRead.Location = "Depot gate"
+        Assert.True(clsTripPlanActLine.SaveTripPlanActLines(New List(Of cls_TMS_TripPlanActLine) From {typRead}, lTimeZoneID, typConnection, True))
+        Dim typAgain As cls_TMS_TripPlanActLine = clsTripPlanActLine.GetTMS_TripPlanActLine(" WHERE [TMS_TripPlanActLine].[TripPlanID] = " & typPlan.ID, typConnection, True)
+        Assert.Equal("Depot gate", typAgain.Location)
+        Assert.Equal(#3/1/2026 20:15#, typAgain.LineTime)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataSet("SELECT COUNT(*) FROM [TMS_TripPlanActLine]").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
