@@ -1572,7 +1572,8 @@ CREATE TABLE [TMS_ManifestLine] (
     [ActualArrivalTime] DATETIME NULL,
     [PrevPlanningID] INT NOT NULL DEFAULT 0,
     [NextPlanningID] INT NOT NULL DEFAULT 0,
-    [LastMovementDate] DATETIME NULL
+    [LastMovementDate] DATETIME NULL,
+    [SMSStatusID] INT NOT NULL DEFAULT 0
 )
 GO
 -- The e-mail queue (clsEmailLog): a header numbered by the AUTO_NUMBER parameter EMAIL_LOG_HEADER,
@@ -4923,6 +4924,264 @@ END
 GO
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
 -- (issue 13 writes here)
+-- dbo.ConvertFromUTCDate: a time kept in UTC as the local time of the time zone whose ID, Offset (hours)
+-- and DSTUsedFlag are given; with daylight saving used, an hour more inside one of the zone's
+-- TimeZoneDSTDate periods (ends included), as clsTimeZone.GetFromUTCDate does.
+CREATE FUNCTION [dbo].[ConvertFromUTCDate] (@UTCDate DATETIME, @TimeZoneID INT, @Offset FLOAT, @DSTUsedFlag INT)
+RETURNS DATETIME
+AS
+BEGIN
+    DECLARE @Hours FLOAT
+    SET @Hours = @Offset
+    IF @DSTUsedFlag = 1 AND EXISTS (SELECT 1 FROM [TimeZoneDSTDate] WHERE [TimeZoneID] = @TimeZoneID AND [StartDate] <= @UTCDate AND [EndDate] >= @UTCDate)
+        SET @Hours = @Hours + 1
+    RETURN DATEADD(MINUTE, CAST(ROUND(@Hours * 60, 0) AS INT), @UTCDate)
+END
+GO
+-- dbo.ConcatFleetLink: the fleet numbers of a fleet link's units, in the order they were linked, as one text.
+CREATE FUNCTION [dbo].[ConcatFleetLink] (@FleetLinkID INT)
+RETURNS NVARCHAR(1000)
+AS
+BEGIN
+    DECLARE @FleetNumbers NVARCHAR(1000)
+    SET @FleetNumbers = ''
+    SELECT @FleetNumbers = @FleetNumbers + CASE WHEN @FleetNumbers = '' THEN '' ELSE ', ' END + ISNULL([Fleet].[FleetNo], '')
+    FROM [FleetLinkLine]
+    INNER JOIN [Fleet] ON [Fleet].[ID] = [FleetLinkLine].[FleetID]
+    WHERE [FleetLinkLine].[FleetLinkID] = @FleetLinkID
+    ORDER BY [FleetLinkLine].[ID]
+    RETURN @FleetNumbers
+END
+GO
+-- dbo.ConcatManifestFleet: the fleet numbers of a manifest's fleet, as one text.
+CREATE FUNCTION [dbo].[ConcatManifestFleet] (@ManifestID INT)
+RETURNS NVARCHAR(1000)
+AS
+BEGIN
+    DECLARE @FleetNumbers NVARCHAR(1000)
+    SET @FleetNumbers = ''
+    SELECT @FleetNumbers = @FleetNumbers + CASE WHEN @FleetNumbers = '' THEN '' ELSE ', ' END + ISNULL([Fleet].[FleetNo], '')
+    FROM [TMS_ManifestFleet]
+    INNER JOIN [Fleet] ON [Fleet].[ID] = [TMS_ManifestFleet].[FleetID]
+    WHERE [TMS_ManifestFleet].[ManifestID] = @ManifestID
+    ORDER BY [TMS_ManifestFleet].[ID]
+    RETURN @FleetNumbers
+END
+GO
+-- dbo.ConcatManifestRego: the registration numbers of a manifest's fleet, as one text.
+CREATE FUNCTION [dbo].[ConcatManifestRego] (@ManifestID INT)
+RETURNS NVARCHAR(1000)
+AS
+BEGIN
+    DECLARE @Regos NVARCHAR(1000)
+    SET @Regos = ''
+    SELECT @Regos = @Regos + CASE WHEN @Regos = '' THEN '' ELSE ', ' END + ISNULL([Fleet].[RegistrationNo], '')
+    FROM [TMS_ManifestFleet]
+    INNER JOIN [Fleet] ON [Fleet].[ID] = [TMS_ManifestFleet].[FleetID]
+    WHERE [TMS_ManifestFleet].[ManifestID] = @ManifestID
+    ORDER BY [TMS_ManifestFleet].[ID]
+    RETURN @Regos
+END
+GO
+-- dbo.ConcatSalesOrderCons: the numbers of the consignments that a sales order's lines are on, each once, as one
+-- text (the order's ConsignmentReference).
+CREATE FUNCTION [dbo].[ConcatSalesOrderCons] (@SalesOrderID INT)
+RETURNS NVARCHAR(1000)
+AS
+BEGIN
+    DECLARE @Consignments NVARCHAR(1000)
+    SET @Consignments = ''
+    SELECT @Consignments = @Consignments + CASE WHEN @Consignments = '' THEN '' ELSE ', ' END + ISNULL([Cons].[Consignment_Number], '')
+    FROM (SELECT DISTINCT [TMS_Consignment].[ID], [TMS_Consignment].[Consignment_Number]
+          FROM [SalesOrderLine]
+          INNER JOIN [TMS_Consignment] ON [TMS_Consignment].[ID] = [SalesOrderLine].[ConsignmentID]
+          WHERE [SalesOrderLine].[SalesOrderID] = @SalesOrderID) AS [Cons]
+    ORDER BY [Cons].[ID]
+    RETURN @Consignments
+END
+GO
+-- dbo.CanManifestBeCancelled: 1 while nothing on the manifest has moved: no line's item has left (OutActualFlag of the
+-- planning row it came from) or arrived (InActualFlag of the row it goes to); else 0.
+CREATE FUNCTION [dbo].[CanManifestBeCancelled] (@ManifestID INT)
+RETURNS BIT
+AS
+BEGIN
+    IF EXISTS (SELECT 1 FROM [TMS_ManifestLine]
+               INNER JOIN [TMS_ConsignmentPlanning] ON [TMS_ConsignmentPlanning].[ID] = [TMS_ManifestLine].[PrevPlanningID]
+               WHERE [TMS_ManifestLine].[ManifestID] = @ManifestID AND [TMS_ConsignmentPlanning].[OutActualFlag] = 1)
+        RETURN 0
+    IF EXISTS (SELECT 1 FROM [TMS_ManifestLine]
+               INNER JOIN [TMS_ConsignmentPlanning] ON [TMS_ConsignmentPlanning].[ID] = [TMS_ManifestLine].[NextPlanningID]
+               WHERE [TMS_ManifestLine].[ManifestID] = @ManifestID AND [TMS_ConsignmentPlanning].[InActualFlag] = 1)
+        RETURN 0
+    RETURN 1
+END
+GO
+-- dbo.RemoveTrackingFromManifest: takes every consignment off a manifest, as GetSQL_RemoveTrackingFromManifest does for
+-- one line: the planning rows the lines came from are no longer proposed out (a pickup's goes back to the Pickup
+-- TRACKING_STATUS, NumField1 1), the lines go, and the manifest's slips need printing again.
+CREATE PROCEDURE [dbo].[RemoveTrackingFromManifest] @ManifestID INT
+AS
+BEGIN
+    DECLARE @PickupStatusID INT
+    SELECT @PickupStatusID = [ID] FROM [Param] WHERE [Param] = 'TRACKING_STATUS' AND [NumField1] = 1
+    UPDATE [TMS_ConsignmentPlanning]
+    SET [OutProposedFlag] = 0
+      , [LastMovementDate] = GETDATE()
+      , [StatusID] = CASE WHEN @PickupStatusID IS NOT NULL
+                               AND EXISTS (SELECT 1 FROM [TMS_ManifestLine]
+                                           WHERE [TMS_ManifestLine].[PrevPlanningID] = [TMS_ConsignmentPlanning].[ID]
+                                             AND [TMS_ManifestLine].[ManifestID] = @ManifestID AND [TMS_ManifestLine].[ManifestType] = 1)
+                          THEN @PickupStatusID ELSE [StatusID] END
+    WHERE [ID] IN (SELECT [PrevPlanningID] FROM [TMS_ManifestLine] WHERE [ManifestID] = @ManifestID)
+    DELETE FROM [TMS_ManifestLine] WHERE [ManifestID] = @ManifestID
+    UPDATE [TMS_Manifest] SET [BulkSlipPrintNeededFlag] = 1 WHERE [ID] = @ManifestID
+END
+GO
+-- dbo.GetNextManifestLineIDToPickupDeliver: the manifest's next line still to be picked up or delivered (the lowest
+-- OrderPosition whose TRACKING_STATUS is none of Delivered 6, Completed 7, Confirmed 8, Not delivered 10, Unable to
+-- pick up 12, Picked up 14, Picked up empty 18); 0 when none is left.
+CREATE FUNCTION [dbo].[GetNextManifestLineIDToPickupDeliver] (@ManifestID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @LineID INT
+    SELECT TOP 1 @LineID = [TMS_ManifestLine].[ID]
+    FROM [TMS_ManifestLine]
+    LEFT JOIN [Param] ON [Param].[ID] = [TMS_ManifestLine].[LineStatusID]
+    WHERE [TMS_ManifestLine].[ManifestID] = @ManifestID
+      AND ISNULL([Param].[NumField1], 0) NOT IN (6, 7, 8, 10, 12, 14, 18)
+    ORDER BY [TMS_ManifestLine].[OrderPosition], [TMS_ManifestLine].[ID]
+    RETURN ISNULL(@LineID, 0)
+END
+GO
+-- dbo.GetConsignmentManifestTotalDuration: the minutes of the activities on a manifest's lines (days, hours and
+-- minutes of each TMS_ManifestActivity).
+CREATE FUNCTION [dbo].[GetConsignmentManifestTotalDuration] (@ManifestID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @Minutes INT
+    SELECT @Minutes = SUM(CAST([TMS_ManifestActivity].[DurationDay] * 1440 + [TMS_ManifestActivity].[DurationHour] * 60 + [TMS_ManifestActivity].[DurationMinute] AS INT))
+    FROM [TMS_ManifestLine]
+    INNER JOIN [TMS_ManifestActivity] ON [TMS_ManifestActivity].[ID] = [TMS_ManifestLine].[ManifestActivityID]
+    WHERE [TMS_ManifestLine].[ManifestID] = @ManifestID
+    RETURN ISNULL(@Minutes, 0)
+END
+GO
+-- dbo.GetAutoCreateManifestTemplate: the manifest templates to make a manifest from today, with the manifest's date:
+-- set to auto-create, today inside their start and end dates, the date their days ahead of pickup away, that date's
+-- weekday ticked (Pickup_Monday ... Pickup_Sunday; 1 Jan 1900 was a Monday), and none made today already.
+CREATE FUNCTION [dbo].[GetAutoCreateManifestTemplate] ()
+RETURNS TABLE
+AS
+RETURN (
+    SELECT [Templates].[ID], [Templates].[ManifestDate]
+    FROM (SELECT [TMS_ManifestTemplate].[ID], [TMS_ManifestTemplate].[LastAutoCreated]
+               , [TMS_ManifestTemplate].[Pickup_Monday], [TMS_ManifestTemplate].[Pickup_Tuesday], [TMS_ManifestTemplate].[Pickup_Wednesday]
+               , [TMS_ManifestTemplate].[Pickup_Thursday], [TMS_ManifestTemplate].[Pickup_Friday], [TMS_ManifestTemplate].[Pickup_Saturday], [TMS_ManifestTemplate].[Pickup_Sunday]
+               , DATEADD(DAY, [TMS_ManifestTemplate].[AutoCreate_DaysPriorToPickup], CAST(GETDATE() AS DATE)) AS [ManifestDate]
+          FROM [TMS_ManifestTemplate]
+          WHERE [TMS_ManifestTemplate].[AutoCreate] = 1
+            AND ([TMS_ManifestTemplate].[AutoCreate_StartDate] IS NULL OR [TMS_ManifestTemplate].[AutoCreate_StartDate] <= GETDATE())
+            AND ([TMS_ManifestTemplate].[AutoCreate_EndDate] IS NULL OR [TMS_ManifestTemplate].[AutoCreate_EndDate] >= CAST(GETDATE() AS DATE))) AS [Templates]
+    WHERE ([Templates].[LastAutoCreated] IS NULL OR [Templates].[LastAutoCreated] < CAST(GETDATE() AS DATE))
+      AND 1 = CASE DATEDIFF(DAY, '19000101', [Templates].[ManifestDate]) % 7
+                  WHEN 0 THEN [Templates].[Pickup_Monday] WHEN 1 THEN [Templates].[Pickup_Tuesday] WHEN 2 THEN [Templates].[Pickup_Wednesday]
+                  WHEN 3 THEN [Templates].[Pickup_Thursday] WHEN 4 THEN [Templates].[Pickup_Friday] WHEN 5 THEN [Templates].[Pickup_Saturday]
+                  ELSE [Templates].[Pickup_Sunday] END
+)
+GO
+-- dbo.GetCNContainerOrFleetInfo: what carried a consignment, for its invoice: its containers (number, and the length
+-- in NumField1 of the CONTAINER_TYPE), else the fleet of the manifests it was on.
+CREATE FUNCTION [dbo].[GetCNContainerOrFleetInfo] (@ConsignmentID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT 'Container' AS [FleetOrContainer], [TMS_Container].[ContainerNo] AS [FleetOrContainerNo], ISNULL([Param].[NumField1], 0) AS [Length]
+    FROM [TMS_ConsignmentContainer]
+    INNER JOIN [TMS_Container] ON [TMS_Container].[ID] = [TMS_ConsignmentContainer].[ContainerID]
+    LEFT JOIN [Param] ON [Param].[ID] = [TMS_Container].[ContainerTypeID]
+    WHERE [TMS_ConsignmentContainer].[ConsignmentID] = @ConsignmentID
+    UNION ALL
+    SELECT DISTINCT 'Fleet' AS [FleetOrContainer], [Fleet].[FleetNo] AS [FleetOrContainerNo], 0 AS [Length]
+    FROM [TMS_ManifestLine]
+    INNER JOIN [TMS_Manifest] ON [TMS_Manifest].[ID] = [TMS_ManifestLine].[ManifestID]
+    INNER JOIN [Fleet] ON [Fleet].[ID] = [TMS_Manifest].[FleetID]
+    WHERE [TMS_ManifestLine].[ConsignmentID] = @ConsignmentID
+      AND NOT EXISTS (SELECT 1 FROM [TMS_ConsignmentContainer] WHERE [TMS_ConsignmentContainer].[ConsignmentID] = @ConsignmentID)
+)
+GO
+-- dbo.GetPreDeliveryAsTextV2: a consignment's or order's pre-delivery confirmation attempts (ReferenceTableID of
+-- ReferenceTableTypeID) as lines of text, oldest first: when asked, the result, the date confirmed and, with
+-- @WithNotes 1, the notes; each line ends with a line break.
+CREATE FUNCTION [dbo].[GetPreDeliveryAsTextV2] (@ReferenceTableID INT, @ReferenceTableTypeID INT, @WithNotes INT)
+RETURNS NVARCHAR(4000)
+AS
+BEGIN
+    DECLARE @Text NVARCHAR(4000)
+    SET @Text = ''
+    SELECT @Text = @Text + ISNULL(CONVERT(NVARCHAR(10), [TMS_PreDeliveryConfirmationLine].[DateCreated], 103), '')
+                 + ' ' + ISNULL([Param].[Description], '')
+                 + CASE WHEN [TMS_PreDeliveryConfirmationLine].[ConfirmedDeliveryDate] IS NULL THEN ''
+                        ELSE ' ' + CONVERT(NVARCHAR(10), [TMS_PreDeliveryConfirmationLine].[ConfirmedDeliveryDate], 103) END
+                 + CASE WHEN @WithNotes = 1 AND ISNULL([TMS_PreDeliveryConfirmationLine].[Notes], '') <> ''
+                        THEN ' ' + [TMS_PreDeliveryConfirmationLine].[Notes] ELSE '' END
+                 + CHAR(13) + CHAR(10)
+    FROM [TMS_PreDeliveryConfirmationLine]
+    LEFT JOIN [Param] ON [Param].[ID] = [TMS_PreDeliveryConfirmationLine].[ConfirmResultID]
+    WHERE [TMS_PreDeliveryConfirmationLine].[ReferenceTableID] = @ReferenceTableID
+      AND [TMS_PreDeliveryConfirmationLine].[ReferenceTableTypeID] = @ReferenceTableTypeID
+    ORDER BY [TMS_PreDeliveryConfirmationLine].[ID]
+    RETURN @Text
+END
+GO
+-- dbo.GetNextavailScheduleDate: the first day from @StartDate on which a delivery run goes: its DeliveryRunDay rows
+-- hold the days of the delivery cycle it runs on (OffsetDays: days since the cycle's StartDate, modulo its weeks); past
+-- the run's cut-off time the day itself is too late. NULL when the run has no days or the cycle is not set up.
+-- (@WarehouseID is the warehouse the goods leave from; no table here holds days a warehouse is closed.)
+CREATE FUNCTION [dbo].[GetNextavailScheduleDate] (@DeliveryRunID INT, @StartDate DATETIME, @WarehouseID INT)
+RETURNS DATETIME
+AS
+BEGIN
+    DECLARE @FirstDay DATETIME
+    DECLARE @CycleStart DATETIME
+    DECLARE @CycleDays INT
+    DECLARE @Next DATETIME
+    SELECT TOP 1 @CycleStart = [StartDate], @CycleDays = [NumCycleWeeks] * 7 FROM [TMS_DelivCycleSetup] ORDER BY [ID]
+    IF @CycleStart IS NULL OR ISNULL(@CycleDays, 0) = 0
+        RETURN NULL
+    SET @FirstDay = CAST(CAST(@StartDate AS DATE) AS DATETIME)
+    SELECT @FirstDay = DATEADD(DAY, 1, @FirstDay) FROM [DeliveryRun]
+    WHERE [ID] = @DeliveryRunID AND [CutOffTime] IS NOT NULL
+      AND DATEDIFF(MINUTE, CAST(@StartDate AS DATE), @StartDate) > DATEDIFF(MINUTE, CAST([CutOffTime] AS DATE), [CutOffTime])
+    SELECT @Next = MIN(DATEADD(DAY, (([OffsetDays] - DATEDIFF(DAY, @CycleStart, @FirstDay) % @CycleDays) % @CycleDays + @CycleDays) % @CycleDays, @FirstDay))
+    FROM [DeliveryRunDay]
+    WHERE [DeliveryRunID] = @DeliveryRunID
+    RETURN @Next
+END
+GO
+-- dbo.UpdateManifestLineSMSStatus: the MANIFEST_SMS_STATUS of the text message sent for a manifest line (for every
+-- line of the manifest when @ManifestLineID is 0).
+CREATE PROCEDURE [dbo].[UpdateManifestLineSMSStatus] @ManifestID INT, @ManifestLineID INT, @StatusID INT
+AS
+BEGIN
+    UPDATE [TMS_ManifestLine] SET [SMSStatusID] = @StatusID
+    WHERE [ManifestID] = @ManifestID AND (@ManifestLineID = 0 OR [ID] = @ManifestLineID)
+END
+GO
+-- dbo.CreateSendRecvFromDebtor: a sender/receiver for a new debtor, with its number and name, unless one with that
+-- code is there already.
+CREATE PROCEDURE [dbo].[CreateSendRecvFromDebtor] @DebtorID INT
+AS
+BEGIN
+    INSERT INTO [SenderReceiver] ([Code], [Name])
+    SELECT ISNULL([Debtor].[DebtorNo], ''), ISNULL([Debtor].[DebtorName], '')
+    FROM [Debtor]
+    WHERE [Debtor].[ID] = @DebtorID
+      AND NOT EXISTS (SELECT 1 FROM [SenderReceiver] WHERE [SenderReceiver].[Code] = [Debtor].[DebtorNo])
+END
+GO
 -- Consignment credits (clsCNCredit) and their lines.
 CREATE TABLE [TMS_CNCredit] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

@@ -113,4 +113,35 @@ Public Class TrackingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ManifestIsEmptiedOnlyWhileNothingOnItHasMoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPickupID As Long = SeedStatus(typConnection, "PICKUP", e_TrackingStatus.Pickup)
+        SeedStatus(typConnection, "SCHEDULED", e_TrackingStatus.Scheduled)
+        Dim typParams As New clsTrackingParams(typConnection)
+        Dim lFirstConsignmentID, lSecondConsignmentID As Long
+        Dim lFirstID As Long = SeedPlanning(typConnection, "CN000001", lPickupID, 0, lFirstConsignmentID)
+        Dim lSecondID As Long = SeedPlanning(typConnection, "CN000002", lPickupID, 0, lSecondConsignmentID)
+        Dim lManifestID As Long = NewManifest(typConnection)
+        Assert.True(clsTMS_Manifest.SetConsignmentToManifest(1, lFirstID, lManifestID, 0, e_ManifestType.Pickup, typParams, typConnection))
+        Assert.True(clsTMS_Manifest.SetConsignmentToManifest(2, lSecondID, lManifestID, 0, e_ManifestType.Pickup, typParams, typConnection))
+
+        Assert.True(clsTMS_Manifest.CanManifestBeCancelled(lManifestID, typConnection))
+        Assert.True(clsTMS_Manifest.RemoveAllConsignmentFromManifest(lManifestID, typConnection))
+
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [TMS_ManifestLine]").Tables(0).Rows.Count)
+        ' The pickups are back where they were: not proposed out, in the Pickup status.
+        Dim rPlanning As DataRow = Row(typConnection, "SELECT [StatusID], [OutProposedFlag] FROM [TMS_ConsignmentPlanning] WHERE [ID] = " & lFirstID)
+        Assert.Equal(lPickupID, CLng(rPlanning("StatusID")))
+        Assert.Equal(0, CInt(rPlanning("OutProposedFlag")))
+
+        ' Once an item on it has been picked up, the manifest can no longer be emptied.
+        Assert.True(clsTMS_Manifest.SetConsignmentToManifest(1, lFirstID, lManifestID, 0, e_ManifestType.Pickup, typParams, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [TMS_ConsignmentPlanning] SET [OutActualFlag] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lFirstID}}))
+        Assert.False(clsTMS_Manifest.CanManifestBeCancelled(lManifestID, typConnection))
+        Assert.False(clsTMS_Manifest.RemoveAllConsignmentFromManifest(lManifestID, typConnection, True))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [TMS_ManifestLine]").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

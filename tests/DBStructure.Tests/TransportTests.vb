@@ -220,4 +220,25 @@ Public Class TransportTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub FleetLinkIsSavedWithItsUnitsAndTellsTheirNumbersAndCapacity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo], [WeightCapacity]) VALUES ('T001', 'ABC123', 20000)"))
+        Dim lPrimeMoverID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo], [WeightCapacity]) VALUES ('T002', 'XYZ789', 15000)"))
+        Dim lTrailerID As Long = dbc.Identity
+        Dim typLink As New cls_FleetLink With {.Code = "BD1", .Description = "B-double one"}
+        typLink.FleetLinkLines = {New cls_FleetLinkLine With {.FleetID = lPrimeMoverID}, New cls_FleetLinkLine With {.FleetID = lTrailerID}}
+
+        Assert.True(clsFleetLink.InsertFleetLink(typLink, typConnection))
+        Dim typRead As cls_FleetLink = clsFleetLink.GetFleetLink(typLink.ID, typConnection)
+
+        Assert.Equal("B-double one", typRead.Description)
+        Assert.Equal(2, typRead.FleetLinkLines.Length)
+        Assert.Equal("T001, T002", clsFleetLink.GetFleetNumbers(typLink.ID, typConnection))
+        Assert.Equal(35000L, clsFleetLink.GetFleetLinkWeightCapacity(typLink.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

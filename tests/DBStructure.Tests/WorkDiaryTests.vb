@@ -65,4 +65,18 @@ Public Class WorkDiaryTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DiaryLinesAreReadInTheDiarysLocalTime()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDiary As New cls_TMS_WorkDiary With {.DriverID = 1, .DiaryDate = #2026-03-02#, .TimeZoneID = SeedTimeZone(typConnection)}
+        typDiary.DiaryLines.Add(New cls_TMS_WorkDiaryLine With {.LineTime = #2026-03-02 06:00#, .Location = "Depot", .WorkingFlag = 1})
+        Assert.True(clsWorkDiary.InsertTMS_WorkDiary(typDiary, typConnection))
+
+        Dim typLine As cls_TMS_WorkDiaryLine = clsWorkDiaryLine.GetTMS_WorkDiaryLine(" WHERE [WorkDiaryID] = " & typDiary.ID, typConnection)
+
+        Assert.Equal(#2026-03-02 06:00#, typLine.LineTime)
+        Assert.Equal("Depot", typLine.Location)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
