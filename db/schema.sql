@@ -6759,6 +6759,31 @@ CREATE TABLE [DWZ_View] (
     [DateEntered] DATETIME NULL
 )
 GO
+-- Stored statements transport's jobs load by name, with their grid columns: a consignment's items with where each is
+-- now (grdConsignmentItemLine: %CONNOTEID%), a pallet load's pallets with their products (grdPalletLoadProducts:
+-- %PalletLoadID%), a trip plan's planned lines in the driver's time (grdTripPlanEst: %TripPlanID%, %TimeZoneID%).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdConsignmentItemLine',
+ 'SELECT I.[ID], I.[ConsignmentLineID], I.[ItemNo], I.[Items], I.[Pallets], I.[PalletSpaces], I.[Weight], I.[Cubic], I.[DGWeightValue], ISNULL(I.[Barcode], '''') AS [Barcode], I.[Barcode2D], I.[ArticleNumber], I.[LastScanDate], I.[PODID], I.[CustomerOrderLineID], I.[StockOrderLineID], I.[ChildCNItemLineID], L.[Description], P.[LocationReferenceTypeID], P.[LocationReferenceID] FROM [TMS_CNItemLine] AS I INNER JOIN [TMS_ConsignmentLine] AS L ON L.[ID] = I.[ConsignmentLineID] LEFT JOIN [TMS_ConsignmentPlanning] AS P ON P.[CNItemLineID] = I.[ID] AND P.[InActualFlag] = 1 AND P.[OutActualFlag] = 0 WHERE L.[ConsignmentID] = %CONNOTEID% ORDER BY L.[ID], I.[ItemNo]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A consignment''s items: %CONNOTEID% the consignment.', 'Consignment items'),
+('grdPalletLoadProducts',
+ 'SELECT PLL.[ID], PLL.[PalletLoadID], PLL.[PackageID], PLL.[SalesOrderLineID], ISNULL(SOL.[SalesOrderID], 0) AS [SalesOrderID], PKG.[PalletNo], PRD.[Code] AS [ProductCode], PRD.[LongDescription] AS [ProductDesc], SOL.[QtyShipped] AS [Quantity], UOM.[Code] AS [UOMCode], NULL AS [MfgDate], NULL AS [UseByDate] FROM [WMS_PalletLoadLine] AS PLL LEFT JOIN [WMS_Package] AS PKG ON PKG.[ID] = PLL.[PackageID] LEFT JOIN [SalesOrderLine] AS SOL ON SOL.[ID] = PLL.[SalesOrderLineID] LEFT JOIN [Product] AS PRD ON PRD.[ID] = SOL.[ProductID] LEFT JOIN [ProdAltUOM] AS PAU ON PAU.[ID] = SOL.[ProductUOMID] LEFT JOIN [Param] AS UOM ON UOM.[ID] = PAU.[UOMID] WHERE PLL.[PalletLoadID] = %PalletLoadID% ORDER BY PKG.[PalletNo], PLL.[ID]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A pallet load''s lines: %PalletLoadID% the load.', 'Pallet load products'),
+('grdTripPlanEst',
+ 'SELECT E.[ID], E.[TripPlanID], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [LineTime], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineDate], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineTime], E.[Location], E.[BreakTypeID], E.[BreakLength], DATEADD(MINUTE, CAST(E.[BreakLength] * 60 AS INT), dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag])) AS [EndRestTime], E.[CompliesFlag], E.[CompCompliesFlag], E.[ReasonID], E.[Notes], E.[RuleID], dbo.ConvertFromUTCDate(E.[BreachTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [BreachTime] FROM [TMS_TripPlanEstLine] AS E LEFT JOIN [TimeZone] AS TZ ON TZ.[ID] = %TimeZoneID% WHERE E.[TripPlanID] = %TripPlanID% ORDER BY E.[LineTime]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A trip plan''s planned lines: %TripPlanID% the plan, %TimeZoneID% the driver''s time zone.', 'Trip plan')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
+VALUES ('grdConsignmentItemLine', 'ItemNo', 'Item', '', 1, 50), ('grdConsignmentItemLine', 'Description', 'Description', '', 2, 200),
+       ('grdConsignmentItemLine', 'Barcode', 'Barcode', '', 3, 150), ('grdConsignmentItemLine', 'Weight', 'Weight', 'N2', 4, 80),
+       ('grdConsignmentItemLine', 'Cubic', 'Cubic', 'N3', 5, 80), ('grdConsignmentItemLine', 'LastScanDate', 'Last scan', 'g', 6, 120),
+       ('grdPalletLoadProducts', 'PalletNo', 'Pallet', '', 1, 120), ('grdPalletLoadProducts', 'ProductCode', 'Product', '', 2, 100),
+       ('grdPalletLoadProducts', 'ProductDesc', 'Description', '', 3, 200), ('grdPalletLoadProducts', 'Quantity', 'Quantity', 'N2', 4, 80),
+       ('grdPalletLoadProducts', 'UOMCode', 'UOM', '', 5, 60),
+       ('grdTripPlanEst', 'DispLineDate', 'Date', 'd', 1, 90), ('grdTripPlanEst', 'DispLineTime', 'Time', 't', 2, 60),
+       ('grdTripPlanEst', 'Location', 'Location', '', 3, 200), ('grdTripPlanEst', 'BreakLength', 'Break (hours)', 'N2', 4, 80),
+       ('grdTripPlanEst', 'Notes', 'Notes', '', 5, 200)
+GO
 -- The company's own details that documents print (shared with services).
 CREATE TABLE [CompanyInfo] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

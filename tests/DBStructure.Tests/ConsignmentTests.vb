@@ -182,4 +182,21 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ConsignmentItemsAreListedWithTheirLine()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#}
+        typConsignment.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 2, .Weight = 40}}
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
+        Dim colItem As New Hashtable From {{"@LineID", typConsignment.ConsignmentLines(0).ID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@LineID, 1, 1, 20, 'CN000001-1'), (@LineID, 2, 1, 20, 'CN000001-2')", colItem))
+
+        Dim dtvItems As DataView = clsCNItemLine.GetConsignmentItems(typConsignment.ID, typConnection)
+
+        Assert.Equal(2, dtvItems.Count)
+        Assert.Equal("Cartons", dtvItems(0)("Description"))
+        Assert.Equal(2, clsCNItemLine.Populate_TMS_CNItemLine(dtvItems, typConnection, 1).ItemNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -73,4 +73,22 @@ Public Class FatigueTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TripPlanLinesAreShownInTheDriversTime()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDriverID As Long
+        Dim lTimeZoneID As Long = SeedTripPlanning(typConnection, lDriverID)
+        Dim typPlan As cls_TMS_TripPlan = NewTripPlan(typConnection, lDriverID, lTimeZoneID, #3/2/2026 6:00#, #3/2/2026 18:00#)
+        Assert.True(clsTripPlan.InsertTMS_TripPlan(typPlan, typConnection))
+
+        Dim dtvLines As DataView = clsTripPlanEstLine.GetTripPlanEstLines(typPlan.ID, lTimeZoneID, typConnection)
+
+        Assert.Equal(2, dtvLines.Count)
+        Dim typBreak As cls_TMS_TripPlanEstLine = clsTripPlanEstLine.Populate_TMS_TripPlanEstLine(dtvLines, typConnection, 1)
+        Assert.Equal(#3/2/2026 11:00#, typBreak.LineTime)
+        Assert.Equal("Gympie", typBreak.Location)
+        Assert.Equal(#3/2/2026 11:30#, typBreak._EndRestTime)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
