@@ -6861,6 +6861,36 @@ CREATE TABLE [FMS_InvoiceSublines] (
     [DocumentLineID] FLOAT NOT NULL DEFAULT 0
 )
 GO
+-- Views the report designer (DWZ) and the forms bind to: the company's details with its addresses and bank account
+-- (CompanyInformation: name, ABN, postal address and phone as one block), the same for the Thai forms, who is
+-- printing (one row per user, with the time), and the sales orders with their customer.
+CREATE VIEW [_ivCompanyInfo] AS
+SELECT [CompanyInfo].[ID], [CompanyInfo].[Name], [CompanyInfo].[TradingName], [CompanyInfo].[ABN]
+     , [CompanyInfo].[TelephoneNo], [CompanyInfo].[FaxNo], [CompanyInfo].[EmailAddress], [CompanyInfo].[WebAddress]
+     , [CompanyInfo].[PostalContact], [CompanyInfo].[OperationContact], [CompanyInfo].[CompBranch]
+     , [PostalAddress].[Address] AS [PostalAddress], [PostalAddress].[Suburb] AS [PostalSuburb], [PostalAddress].[Postcode] AS [PostalPostcode]
+     , [OperationAddress].[Address] AS [OperationAddress], [OperationAddress].[Suburb] AS [OperationSuburb], [OperationAddress].[Postcode] AS [OperationPostcode]
+     , [FMS_BankAccount].[AccountName] AS [BankAccountName], [FMS_BankAccount].[BSBNo] AS [BankBSBNo], [FMS_BankAccount].[AccountNo] AS [BankAccountNo]
+     , ISNULL([CompanyInfo].[Name], '') + CHAR(13) + CHAR(10) + 'ABN ' + ISNULL([CompanyInfo].[ABN], '')
+       + CHAR(13) + CHAR(10) + ISNULL([PostalAddress].[Address], '') + CHAR(13) + CHAR(10) + ISNULL([PostalAddress].[Suburb], '') + ' ' + ISNULL([PostalAddress].[Postcode], '')
+       + CHAR(13) + CHAR(10) + 'Phone ' + ISNULL([CompanyInfo].[TelephoneNo], '') AS [CompanyInformation]
+FROM [CompanyInfo]
+LEFT JOIN [Address] AS [PostalAddress] ON [PostalAddress].[ID] = [CompanyInfo].[PostalAddressID]
+LEFT JOIN [Address] AS [OperationAddress] ON [OperationAddress].[ID] = [CompanyInfo].[OperationAddressID]
+LEFT JOIN [FMS_BankAccount] ON [FMS_BankAccount].[ID] = [CompanyInfo].[BankAccountID]
+GO
+CREATE VIEW [_ivCompanyInfo_Thai] AS
+SELECT * FROM [_ivCompanyInfo]
+GO
+CREATE VIEW [_ivPrintInfo] AS
+SELECT [User].[ID] AS [UserID], [User].[Username], [User].[Name] AS [UserFullName], [User].[Email] AS [UserEmail], GETDATE() AS [PrintDate]
+FROM [User]
+GO
+CREATE VIEW [_ivSales] AS
+SELECT [SalesOrder].*, [Debtor].[DebtorNo], [Debtor].[DebtorName]
+FROM [SalesOrder]
+LEFT JOIN [Debtor] ON [Debtor].[ID] = [SalesOrder].[CustomerID]
+GO
 -- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====
 -- (issue 14 writes here)
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
