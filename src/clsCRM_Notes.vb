@@ -673,7 +673,7 @@ Public Class clsCRM_Notes
 
                     Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", typNotes.RecurrenceIntervalID, ManageParameters.ReturnTypes.NumField1, False)
 
-                        Case ManageParameters.eParamToReturn.Day
+                        Case EnumIntervalType.Day
                             'Next Due Date Calculation
                             If Not gcmlFunction.ValidDate(.TxnDate) Then
                                 .TxnDate = Now.Date.AddDays(typNotes.RecurrenceInterval)
@@ -682,7 +682,7 @@ Public Class clsCRM_Notes
                             ' NextDueDate of 13 March.
                             .NextDueDate = .TxnDate.AddDays(typNotes.RecurrenceInterval)
 
-                        Case ManageParameters.eParamToReturn.Month
+                        Case EnumIntervalType.Month
                             'Next Due Date Calculation
                             If Not gcmlFunction.ValidDate(.TxnDate) Then
                                 .TxnDate = Now.Date.AddMonths(typNotes.RecurrenceInterval)
@@ -691,7 +691,7 @@ Public Class clsCRM_Notes
                             ' January plus 1 month gives 28 or 29 February.
                             .NextDueDate = .TxnDate.AddMonths(typNotes.RecurrenceInterval)
 
-                        Case ManageParameters.eParamToReturn.Week
+                        Case EnumIntervalType.Week
                             'Next Due Date Calculation
                             If Not gcmlFunction.ValidDate(.TxnDate) Then
                                 .TxnDate = Now.Date.AddDays(typNotes.RecurrenceInterval * 7)
@@ -699,7 +699,7 @@ Public Class clsCRM_Notes
                             ' The interval counts weeks, so an interval of 2 adds 14 days.
                             .NextDueDate = .TxnDate.AddDays(typNotes.RecurrenceInterval * 7)
 
-                        Case ManageParameters.eParamToReturn.Year
+                        Case EnumIntervalType.Year
                             'Next Due Date Calculation
                             If Not gcmlFunction.ValidDate(.TxnDate) Then
                                 .TxnDate = Now.Date.AddYears(typNotes.RecurrenceInterval)

@@ -1,14 +1,6 @@
 ' Small enums the callers name under ManageParameters. Where a member names a PARAM column its
 ' number is that column's number in ReturnTypes.
 
-''' <summary>The unit of an INTERVAL parameter (its enum value, NumField1).</summary>
-Public Enum eParamToReturn
-    Day = 1
-    Week = 2
-    Month = 3
-    Year = 4
-End Enum
-
 ''' <summary>UOM_TYPE entries, searched for by their description.</summary>
 Public Enum UOMTypes
     Base = 1
