@@ -296,7 +296,7 @@ Public Class clsPrintWTForm
                 ' boxes are blanked. Any other payee type fills %WdPerID% and blanks
                 ' %WdTaxID%. sWithholderTaxID is reused here because the withholder boxes
                 ' above are already filled.
-                If .WithheldType = eWTParticipantType.Company Then
+                If .WithheldType = eWTWithheldType.Other_than_Individual Then
                     sWithholderTaxID = .WithheldTaxID
                     sWithholderTaxID = Replace(sWithholderTaxID, " ", "")
                     sWithholderTaxID = Replace(sWithholderTaxID, "-", "")
