@@ -2283,20 +2283,20 @@ Public Class clsProduct
                 If sSearch2 <> "" Then
                     ' We want to limit the Products to show to only "Buy Items"
                     Dim sCriteria As String = ""
-                    ' sSearch2 carries a PRODUCT_TO_SHOW value as text. Unknown values add no
+                    ' sSearch2 carries an eProdSearchType value as text. Unknown values add no
                     ' filter.
                     Select Case Val(sSearch2)
 
-                        Case CInt(clsProcedureVar.PRODUCT_TO_SHOW.NON_INVENTORY_ITEMS)
+                        Case CInt(eProdSearchType.AllStockGroupNonSerial)
                             sCriteria = " NonInventoryItem = " & DBConnector.YesNoType.No
 
-                        Case CInt(clsProcedureVar.PRODUCT_TO_SHOW.MAKE_ITEMS)
+                        Case CInt(eProdSearchType.MakeOnly)
                             sCriteria = " MakeItem = " & DBConnector.YesNoType.Yes
 
-                        Case CInt(clsProcedureVar.PRODUCT_TO_SHOW.BUY_ITEMS)
+                        Case CInt(eProdSearchType.PurchaseOnly)
                             sCriteria = " BuyItem = " & DBConnector.YesNoType.Yes
 
-                        Case CInt(clsProcedureVar.PRODUCT_TO_SHOW.NON_SALEABLE_ITEMS)
+                        Case CInt(eProdSearchType.NonSaleableOnly)
                             sCriteria = " NonSaleableItem = " & DBConnector.YesNoType.No
 
                         Case Else
