@@ -1422,7 +1422,7 @@ Public Class clsSyncConfig
                 stbSQL.Clear()
                 stbSQL.AppendLine("SELECT FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(", (SELECT TOP 1 DebtorTrans.ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE DebtorID = FMS_CashReceiptsHeader.CustomerID ")
-                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(eDebtorTransactionRecordType.Receipt), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND DebtorTrans.PaymentReferenceID = FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine("FROM FMS_CashReceiptsHeader ")
@@ -1508,7 +1508,7 @@ Public Class clsSyncConfig
 
 
                 stbSQL.AppendLine("IF NOT EXISTS(SELECT ID FROM FMS_DebtorTransaction WHERE DebtorID = " & typCashReceipt.CustomerID)
-                stbSQL.AppendLine(" AND TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(eDebtorTransactionRecordType.Receipt), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PaymentReferenceID = " & typCashReceipt.ID & ")")
                 stbSQL.AppendLine("BEGIN")
 
@@ -1574,7 +1574,7 @@ Public Class clsSyncConfig
                 stbSQL.Clear()
                 stbSQL.AppendLine("SELECT DISTINCT FMS_CashReceiptsLines.CashReceiptsHeaderID ")
                 stbSQL.AppendLine(", (SELECT TOP 1 DebtorTrans.ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE DebtorID = FMS_CashReceiptsHeader.CustomerID ")
-                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(eDebtorTransactionRecordType.Receipt), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND DebtorTrans.PaymentReferenceID = FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine(" FROM FMS_CashReceiptsLines ")

@@ -137,11 +137,6 @@ Public Enum eValAdvText
     EnforceEmptyAndExact = 3
 End Enum
 
-''' <summary>The Numfield1 of a DEBTOR_TXN_RECORD_TYPE parameter row.</summary>
-Public Enum enumLANTAVIADebTransactionType
-    Payment = 1
-End Enum
-
 ''' <summary>The Numfield1 of a PURCHASE_ORDER_TYPE parameter row.</summary>
 Public Enum enumLANTAVIAOrderTypes
     Transfer = 1
