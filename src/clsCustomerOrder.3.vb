@@ -55,7 +55,7 @@ Partial Public Class clsCustomerOrder
             Dim intCalcPSQtyShipProdUOMType As Long
             Dim intCalcPSQtyShipProdUOMID As Long
 
-            intShipUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.Shipment, ManageParameters.SearchParam_SortByTypes.ID)
+            intShipUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, eUOMType.Shipment, ManageParameters.SearchParam_SortByTypes.ID)
 
             ' Hide is checked only when the shipping UOM is used, and mandatory only when it is
             ' also hidden.
@@ -71,13 +71,13 @@ Partial Public Class clsCustomerOrder
 
             If typCustOrderDefs.GetValue_DefaultValue("POPULATE_PALLET_SPACES") = clsYesNoVar.Yes(typConnection) Then
                 intCalcPalletSpaces = True
-                intProductUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.ProductPallets, ManageParameters.SearchParam_SortByTypes.ID)
+                intProductUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, eUOMType.Pallet, ManageParameters.SearchParam_SortByTypes.ID)
                 intPalletSpaceUOMID = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.Description, intProductUOMType, ManageParameters.SearchParam_SortByTypes.ID)
             End If
 
             If typCustOrderDefs.GetValue_DefaultValue("CALC_PALLET_SPACES_QTY_SHIPPED") = clsYesNoVar.Yes(typConnection) Then
                 intCalcPallSpacesQtyShip = True
-                intCalcPSQtyShipProdUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, ManageParameters.UOMTypes.Base, ManageParameters.SearchParam_SortByTypes.ID)
+                intCalcPSQtyShipProdUOMType = typConnection.prmParameters.GetParamID("UOM_TYPE", ManageParameters.SearchParam_Types.Description, eUOMType.Base, ManageParameters.SearchParam_SortByTypes.ID)
                 intCalcPSQtyShipProdUOMID = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.Description, intCalcPSQtyShipProdUOMType, ManageParameters.SearchParam_SortByTypes.ID)
             End If
 

@@ -256,6 +256,8 @@ Public Enum eUOMType
 	Count = 13
 	Kilolitres = 14
 	Tonne = 15
+	Base = 16
+	Shipment = 17
 End Enum
 
 Public Enum eUniqueFieldWarningFieldToCheck

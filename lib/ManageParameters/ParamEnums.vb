@@ -1,13 +1,6 @@
 ' Small enums the callers name under ManageParameters. Where a member names a PARAM column its
 ' number is that column's number in ReturnTypes.
 
-''' <summary>UOM_TYPE entries, searched for by their description.</summary>
-Public Enum UOMTypes
-    Base = 1
-    Shipment = 2
-    ProductPallets = 3
-End Enum
-
 ''' <summary>The FREIGHT_TYPE flag that says an arrival is created: FlagField1.</summary>
 Public Enum ParamFlag
     ArrivalCreated = ReturnTypes.FlagField1
