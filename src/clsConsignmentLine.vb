@@ -410,7 +410,7 @@ Public Class clsConsignmentLine
                 If typConsignment.AutoPickup = 1 Then
                     .LocationReferenceTypeID = clsData.EnteredLocationID
                 ElseIf clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ParamFlag.ArrivalCreated, typConsignment.FreightTypeID) Then
-                    .LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.ArrivalBay)
+                    .LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.ArrivalBay)
                 Else
                     .LocationReferenceTypeID = clsData.PickupLocationID
                 End If
@@ -459,9 +459,9 @@ Public Class clsConsignmentLine
                 ' depot and destination rows are never moved here. The line's ConsignmentID is
                 ' used, which SaveConsignmentLines sets to the consignment ID.
                 sWhere = " WHERE ConsignmentID = " & typConsignmentLine.ConsignmentID & " AND LocationReferenceTypeID IN("
-                sWhere &= clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.PickupBay)
-                sWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.Entered)
-                sWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.OffSite)
+                sWhere &= clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Pickup)
+                sWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Entered)
+                sWhere &= ", " & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.OffSite)
                 sWhere &= ")"
             End If
 
@@ -511,7 +511,7 @@ Public Class clsConsignmentLine
 
                             If clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ParamFlag.ArrivalCreated, typConsignment.FreightTypeID) Then
                                 If typContainer.PickupOffsiteTypeID = clsParamVar.GetID(typConnection, "OFFSITE_TYPE", eOffsiteType.FreightExit) Then
-                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.OffSite)
+                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.OffSite)
                                     ' Statuses other than the three listed are kept, so a row
                                     ' already moving through the depot is not reset.
                                     Select Case clsParamVar.GetEnum(typConnection, "TRACKING_STATUS", typPlanning.StatusID)
@@ -519,7 +519,7 @@ Public Class clsConsignmentLine
                                             typPlanning.StatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", eDepotTrackingStatus.OffsitePending)
                                     End Select
                                 Else
-                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.ArrivalBay)
+                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.ArrivalBay)
                                     Select Case clsParamVar.GetEnum(typConnection, "TRACKING_STATUS", typPlanning.StatusID)
                                         Case eDepotTrackingStatus.Cancelled, eDepotTrackingStatus.Completed, eDepotTrackingStatus.OffsitePending
                                             typPlanning.StatusID = clsParamVar.GetID(typConnection, "TRACKING_STATUS", eDepotTrackingStatus.ArrivalBayPending)
@@ -527,9 +527,9 @@ Public Class clsConsignmentLine
                                 End If
                             Else
                                 If typConsignment.AutoPickup Then
-                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.PickupBay)
+                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Pickup)
                                 Else
-                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.Entered)
+                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Entered)
                                 End If
                             End If
 
@@ -778,7 +778,7 @@ Public Class clsConsignmentLine
             sSQL &= " SELECT MIN(ID) AS ID, CNItemLineID"
             sSQL &= " From TMS_ConsignmentPlanning"
             sSQL &= " WHERE ConsignmentID = " & typConsignment.ID
-            sSQL &= " And LocationReferenceTypeID =" & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_TrackingLocations.ArrivalBay)
+            sSQL &= " And LocationReferenceTypeID =" & clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.ArrivalBay)
             sSQL &= " GROUP BY CNItemLineID"
             sSQL &= " ) AS Lines ON Lines.ID = TMS_ConsignmentPlanning.ID"
         Catch Exception As Exception

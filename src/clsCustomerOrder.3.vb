@@ -311,7 +311,7 @@ Partial Public Class clsCustomerOrder
                                         objConsignmentItemLine._TrackingLocationTypeID = objConsignmentLine.CNItemLines(0)._TrackingLocationTypeID
                                     Else
                                         objConsignmentItemLine._TrackingLocationID = typConsignment.PickupDepotID
-                                        objConsignmentItemLine._TrackingLocationTypeID = typConnection.prmParameters.GetParamID("TRACKING_LOCATION", ManageParameters.SearchParam_Types.Description, ManageParameters.TrackingLocationTypes.Depot, ManageParameters.SearchParam_SortByTypes.ID)
+                                        objConsignmentItemLine._TrackingLocationTypeID = typConnection.prmParameters.GetParamID("TRACKING_LOCATION", ManageParameters.SearchParam_Types.Description, e_LocationReferenceType.Warehouse_Depot, ManageParameters.SearchParam_SortByTypes.ID)
                                     End If
                                 End If
 
@@ -478,7 +478,7 @@ Partial Public Class clsCustomerOrder
                                         objConsignmentItemLine._TrackingLocationTypeID = objConsignmentLine.CNItemLines(0)._TrackingLocationTypeID
                                     Else
                                         objConsignmentItemLine._TrackingLocationID = typConsignment.PickupDepotID
-                                        objConsignmentItemLine._TrackingLocationTypeID = typConnection.prmParameters.GetParamID("TRACKING_LOCATION", ManageParameters.SearchParam_Types.Description, ManageParameters.TrackingLocationTypes.Depot, ManageParameters.SearchParam_SortByTypes.ID)
+                                        objConsignmentItemLine._TrackingLocationTypeID = typConnection.prmParameters.GetParamID("TRACKING_LOCATION", ManageParameters.SearchParam_Types.Description, e_LocationReferenceType.Warehouse_Depot, ManageParameters.SearchParam_SortByTypes.ID)
                                     End If
                                 End If
 

@@ -464,6 +464,8 @@ Public Enum e_LocationReferenceType
 	Entered = 6
 	ContainerPickupPoint = 7
 	ContainerReturnPoint = 8
+	ArrivalBay = 9
+	OffSite = 10
 End Enum
 
 ''' <summary>

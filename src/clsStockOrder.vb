@@ -1238,10 +1238,10 @@ Public Class clsStockOrder
                                     typCNItemLine._TrackingLocationTypeID = typConsignmentLine.CNItemLines(0)._TrackingLocationTypeID
                                 ElseIf typStockOrder.StatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", 2) Then
                                     typCNItemLine._TrackingLocationID = typConsignment.DeliveryDepotID
-                                    typCNItemLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", TrackingLocationType.DeliveryDepot)
+                                    typCNItemLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Destination)
                                 Else
                                     typCNItemLine._TrackingLocationID = typConsignment.PickupDepotID
-                                    typCNItemLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", TrackingLocationType.PickupDepot)
+                                    typCNItemLine._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot)
                                 End If
                             End If
 

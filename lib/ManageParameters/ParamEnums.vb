@@ -17,11 +17,6 @@ Public Enum eMapping
     CreditorInvoice = 2
 End Enum
 
-''' <summary>TRACKING_LOCATION entries, searched for by their description.</summary>
-Public Enum TrackingLocationTypes
-    Depot = 1
-End Enum
-
 ''' <summary>A PARAM column by number.</summary>
 Public Enum lType
     NumField2 = ReturnTypes.NumField2
