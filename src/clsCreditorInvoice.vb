@@ -193,7 +193,7 @@ Public Class clsCreditorInvoice
 
                 ' update transaction due date if it has been updated
                 If _lDocTypeID = 0 Then
-                    _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, ManageParameters.eMapping.CreditorInvoice)
+                    _lDocTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE", SearchParam_Types.NumField1, eDocumentReferenceType.Creditor_Invoice)
                 End If
                 sSql = "UPDATE FMS_CreditorTransaction "
                 sSql = sSql & " SET DueDate = " & typConnection.dbcConnector.Date2SQL(typFMS_CreditorInvoice.DueDate)
@@ -1287,7 +1287,7 @@ Public Class clsCreditorInvoice
             Dim sRecordsLocked As String = ""
             For Each lInvoiceID In lstInvoiceID
                 Dim sLockedByUser As String = ""
-                Dim typRecordLock As cls_RecordLock = clsRecordLock.Populate(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, ManageParameters.eMapping.Invoice), lInvoiceID, typConnection)
+                Dim typRecordLock As cls_RecordLock = clsRecordLock.Populate(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, eRecordLockType.CreditorInvoice), lInvoiceID, typConnection)
                 If clsRecordLock.CheckLock(typRecordLock, False, typConnection, sLockedByUser) <> TrueFalseErrorType.False Then
                     ' The invoice number is read only to name the locked invoice in the
                     ' message.

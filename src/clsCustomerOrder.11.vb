@@ -240,7 +240,7 @@ Partial Public Class clsCustomerOrder
 
             If _lLockTypeID = 0 Then
                 _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", ManageParameters.SearchParam_Types.NumField1,
-                                                                    eRecordLockType.SalesOrder,
+                                                                    eRecordLockType.CustomerOrder,
                                                                     ManageParameters.SearchParam_SortByTypes.ID)
             End If
 

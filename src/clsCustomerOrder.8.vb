@@ -59,7 +59,7 @@ Partial Public Class clsCustomerOrder
             sSqlString = sSqlString & " LEFT JOIN [User] ON [User].[ID] = RecordLock.UserID "
             ' The lock type here comes from the same RECORD_LOCK_TYPE lookup that
             ' UnlockCustomerOrder uses, so the locks checked are the ones released there.
-            sSqlString = sSqlString & " WHERE RefTypeID = " & clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.SalesOrder, ReturnTypes.NumField1, False)
+            sSqlString = sSqlString & " WHERE RefTypeID = " & clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.CustomerOrder, ReturnTypes.NumField1, False)
             ' The list must hold at least one ID, because it is joined straight into the IN
             ' clause.
             sSqlString = sSqlString & " AND ReferenceID IN (" & String.Join(",", lstCustomerOrderIDs) & ")"
@@ -457,7 +457,7 @@ Partial Public Class clsCustomerOrder
         Try
             ' For a Long, = Nothing tests for 0, so the lookup repeats until it returns a non-zero
             ' ID. The cached value is shared by all callers, whichever connection first filled it.
-            If _lLockTypeID = Nothing Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, eRecordLockType.SalesOrder, SearchParam_SortByTypes.ID)
+            If _lLockTypeID = Nothing Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, eRecordLockType.CustomerOrder, SearchParam_SortByTypes.ID)
 
             Call clsRecordLock.UnLockRecord(_lLockTypeID, lCustomerOrderID, typConnection)
 

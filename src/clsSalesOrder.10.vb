@@ -157,7 +157,7 @@ Partial Public Class clsSalesOrder
     Public Shared Sub UnlockSalesOrder(lSalesOrderID As Long, typConnection As clsConnectionVars)
         Try
             ' Looked up once, then reused for every later unlock.
-            If _lLockTypeID = 0 Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, ManageParameters.ArTypeID.SALESORDER)
+            If _lLockTypeID = 0 Then _lLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, eRecordLockType.SalesOrder)
             clsRecordLock.UnLockRecord(_lLockTypeID, lSalesOrderID, typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -260,7 +260,7 @@ Partial Public Class clsSalesOrder
             Dim sbdOrders As New System.Text.StringBuilder()
             Dim strCurrentUser As String = ""
             Dim lSalesOrderLockTypeID As Long
-            lSalesOrderLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, ManageParameters.ArTypeID.SALESORDER)
+            lSalesOrderLockTypeID = typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, eRecordLockType.SalesOrder)
             For Each lSalesOrderID As Long In dicSalesOrders.Keys
                 If clsRecordLock.CheckLock(lSalesOrderLockTypeID, lSalesOrderID, False, typConnection, strCurrentUser) Then
                     sbdOrders.AppendLine(typConnection.chlHandler.GetMLMessage("stdLockedBy", {dicSalesOrders(lSalesOrderID), strCurrentUser}))
@@ -338,7 +338,7 @@ Partial Public Class clsSalesOrder
             Dim bUpdateOK As Boolean = True
             Dim strCurrentUser As String = ""
             ' Val on the text converts the parameter ID to the Long field.
-            If _lLockTypeID = 0 Then _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, ManageParameters.ArTypeID.SALESORDER).ToString)
+            If _lLockTypeID = 0 Then _lLockTypeID = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, eRecordLockType.SalesOrder).ToString)
             ' Cleared so the cache reflects only this run.
             dicSalesOrderCache.Clear()
 

@@ -6,17 +6,6 @@ Public Enum ParamFlag
     ArrivalCreated = ReturnTypes.FlagField1
 End Enum
 
-''' <summary>Record lock types by area (RECORD_LOCK_TYPE enum value, NumField1).</summary>
-Public Enum ArTypeID
-    SALESORDER = 1
-End Enum
-
-''' <summary>The enum values that the creditor invoice maps to in RECORD_LOCK_TYPE and DOCUMENT_REF_TYPE.</summary>
-Public Enum eMapping
-    Invoice = 1
-    CreditorInvoice = 2
-End Enum
-
 ''' <summary>A PARAM column by number.</summary>
 Public Enum lType
     NumField2 = ReturnTypes.NumField2

@@ -53,6 +53,22 @@ Public Class OrderTests
         Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, 8, typConnection))
     End Sub
 
+    <Fact>
+    Public Sub SalesOrderLockCheckNamesTheOrdersLockedByAnotherUser()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The consignment's lock type beside the sales order's: the check must read the sales order's.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'CONSIGNMENT', 'Consignment', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.Consignment)}}))
+        AddSalesOrderLockType(typConnection)
+        typConnection.chlHandler.UserID = AddUser(typConnection, "anna", "Anna")
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, 42, typConnection))
+
+        typConnection.chlHandler.UserID = AddUser(typConnection, "ben", "Ben")
+        Assert.False(clsSalesOrder.CheckSalesOrderLocks(New Dictionary(Of Long, String) From {{42, "SO000042"}, {43, "SO000043"}}, typConnection))
+        Assert.Contains("clsSalesOrder_14", typConnection.chlHandler.GetMessageHistory())
+        Assert.Contains("SO000042, Anna", typConnection.chlHandler.GetMessageHistory())
+        Assert.DoesNotContain("SO000043", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, digits and starting number.</summary>
     Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String, ByVal iDigits As Integer, ByVal iStart As Integer)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', @Digits, @Start)",
