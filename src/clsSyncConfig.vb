@@ -1263,7 +1263,7 @@ Public Class clsSyncConfig
                 stbSQL.AppendLine(" FROM PurchaseOrderLine")
                 stbSQL.AppendLine(" INNER JOIN PurchaseOrder ON PurchaseOrder.ID = PurchaseOrderLine.PurchaseOrderID ")
                 stbSQL.AppendLine(" WHERE PurchaseOrder.PostProcessed = 0 ")
-                stbSQL.AppendLine(" AND PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(enumLANTAVIAOrderTypes.Transfer), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(ePurchaseOrderType.StockTransfer), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PurchaseOrderLine.QtyOrdered <> PurchaseOrderLine.QtyReceived ")
                 stbSQL.AppendLine(" AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", CLng(enumLANTAVIAOrderStatus.Released), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PurchaseOrderLine.GUID = '" & typSyncResult.GUID.ToString & "'")
@@ -1314,7 +1314,7 @@ Public Class clsSyncConfig
             stbSQL.AppendLine(" INNER JOIN (")
             stbSQL.AppendLine(GetSQL_GUIDValues(lstProcessResults))
             stbSQL.AppendLine(") AS RESULTS(GUID) ON RESULTS.GUID = PurchaseOrderLine.GUID ")
-            stbSQL.AppendLine(" WHERE PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(enumLANTAVIAOrderTypes.Transfer), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine(" WHERE PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(ePurchaseOrderType.StockTransfer), ReturnTypes.NumField1, False))
             stbSQL.AppendLine(" AND PurchaseOrderLine.LocalLandedUnitCost <> SalesOrderLine.UnitCost ")
             blnSuccess = typConnection.dbcConnector.ExecSQL(stbSQL.ToString)
 

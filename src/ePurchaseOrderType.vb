@@ -4,6 +4,6 @@
 Public Enum ePurchaseOrderType
     SundryOrder = 1
     Indent = 2
-    StockTransfer = 3
+    StockTransfer = 10
     Consignment = 4
 End Enum
