@@ -3698,15 +3698,15 @@ GO
 -- The purchase order statuses (NumField1 holds ePurchaseOrderStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'ENT', 'Entered', 1)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 2)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 6)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 3)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 4)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 4)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 2)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 5)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 3)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 6)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 5)
 GO
 
 CREATE TABLE [FML_BatchCardLine] (

@@ -1265,7 +1265,7 @@ Public Class clsSyncConfig
                 stbSQL.AppendLine(" WHERE PurchaseOrder.PostProcessed = 0 ")
                 stbSQL.AppendLine(" AND PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(ePurchaseOrderType.StockTransfer), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PurchaseOrderLine.QtyOrdered <> PurchaseOrderLine.QtyReceived ")
-                stbSQL.AppendLine(" AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", CLng(enumLANTAVIAOrderStatus.Released), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", CLng(ePurchaseOrderStatus.Entered), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PurchaseOrderLine.GUID = '" & typSyncResult.GUID.ToString & "'")
 
                 dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)

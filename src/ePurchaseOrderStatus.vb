@@ -3,9 +3,9 @@
 ''' </summary>
 Public Enum ePurchaseOrderStatus
     Entered = 1
-    Created = 2
-    Authorised = 3
-    Receipted = 4
-    Cancelled = 5
-    Forecast = 6
+    Created = 6
+    Authorised = 4
+    Receipted = 2
+    Cancelled = 3
+    Forecast = 5
 End Enum

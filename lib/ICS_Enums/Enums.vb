@@ -137,11 +137,6 @@ Public Enum eValAdvText
     EnforceEmptyAndExact = 3
 End Enum
 
-''' <summary>The Numfield1 of a PURCHASE_ORDER_STATUS parameter row.</summary>
-Public Enum enumLANTAVIAOrderStatus
-    Released = 1
-End Enum
-
 ''' <summary>The kind of a menu item, under the library's earlier name.</summary>
 Public Enum enumLANTAVIAMenuItemType
     DataWizard = 1

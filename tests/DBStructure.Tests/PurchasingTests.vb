@@ -100,6 +100,29 @@ Public Class PurchasingTests
     End Sub
 
     <Fact>
+    Public Sub EarlierQuantitiesReceivedComeFromTheReceiptedOrdersOfTheNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        ' Three orders under one number: a receipted one with 5 received, a cancelled one with 7, and the current one.
+        Dim eStatuses() As ePurchaseOrderStatus = {ePurchaseOrderStatus.Receipted, ePurchaseOrderStatus.Cancelled, ePurchaseOrderStatus.Entered}
+        Dim decReceived() As Decimal = {5D, 7D, 1D}
+        Dim lOrderID As Long
+        For i As Integer = 0 To eStatuses.Length - 1
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo], [StatusID]) VALUES ('PO0001', @StatusID)", New Hashtable From {{"@StatusID", CLng(clsPurchaseOrderStatusVar.GetValue(eStatuses(i), typConnection))}}))
+            lOrderID = typConnection.dbcConnector.Identity
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrderLine] ([PurchaseOrderID], [ProductID], [ProductUOMID], [QtyReceived], [UnitCost]) VALUES (@OrderID, @ProductID, @UOMID, @Qty, 2.5)",
+                                                           New Hashtable From {{"@OrderID", lOrderID}, {"@ProductID", lProductID}, {"@UOMID", lUOMID}, {"@Qty", decReceived(i)}}))
+        Next
+
+        Dim dtvReceived As DataView = clsPurchaseOrder.GetOrigQtysReceived("PO0001", lOrderID, typConnection)
+
+        Assert.Equal(1, dtvReceived.Count)
+        Assert.Equal(5D, CDec(dtvReceived(0)("QtyReceived")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub IssuedPutawayMovesStockFromTheReceiptBinToItsBin()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db As DBConnector.iDatabaseInterface = typConnection.dbcConnector
