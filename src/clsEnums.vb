@@ -256,6 +256,8 @@ Public Enum eUOMType
 	Count = 13
 	Kilolitres = 14
 	Tonne = 15
+	Base = 16
+	Shipment = 17
 End Enum
 
 Public Enum eUniqueFieldWarningFieldToCheck
@@ -462,6 +464,8 @@ Public Enum e_LocationReferenceType
 	Entered = 6
 	ContainerPickupPoint = 7
 	ContainerReturnPoint = 8
+	ArrivalBay = 9
+	OffSite = 10
 End Enum
 
 ''' <summary>

@@ -1263,9 +1263,9 @@ Public Class clsSyncConfig
                 stbSQL.AppendLine(" FROM PurchaseOrderLine")
                 stbSQL.AppendLine(" INNER JOIN PurchaseOrder ON PurchaseOrder.ID = PurchaseOrderLine.PurchaseOrderID ")
                 stbSQL.AppendLine(" WHERE PurchaseOrder.PostProcessed = 0 ")
-                stbSQL.AppendLine(" AND PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(enumLANTAVIAOrderTypes.Transfer), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(ePurchaseOrderType.StockTransfer), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PurchaseOrderLine.QtyOrdered <> PurchaseOrderLine.QtyReceived ")
-                stbSQL.AppendLine(" AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", CLng(enumLANTAVIAOrderStatus.Released), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND PurchaseOrder.StatusID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", CLng(ePurchaseOrderStatus.Entered), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PurchaseOrderLine.GUID = '" & typSyncResult.GUID.ToString & "'")
 
                 dtsResults = typConnection.dbcConnector.GetDataSet(stbSQL.ToString)
@@ -1314,7 +1314,7 @@ Public Class clsSyncConfig
             stbSQL.AppendLine(" INNER JOIN (")
             stbSQL.AppendLine(GetSQL_GUIDValues(lstProcessResults))
             stbSQL.AppendLine(") AS RESULTS(GUID) ON RESULTS.GUID = PurchaseOrderLine.GUID ")
-            stbSQL.AppendLine(" WHERE PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(enumLANTAVIAOrderTypes.Transfer), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine(" WHERE PurchaseOrder.OrderTypeID = " & clsParamVar.GetID(typConnection, "PURCHASE_ORDER_TYPE", CLng(ePurchaseOrderType.StockTransfer), ReturnTypes.NumField1, False))
             stbSQL.AppendLine(" AND PurchaseOrderLine.LocalLandedUnitCost <> SalesOrderLine.UnitCost ")
             blnSuccess = typConnection.dbcConnector.ExecSQL(stbSQL.ToString)
 
@@ -1422,7 +1422,7 @@ Public Class clsSyncConfig
                 stbSQL.Clear()
                 stbSQL.AppendLine("SELECT FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(", (SELECT TOP 1 DebtorTrans.ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE DebtorID = FMS_CashReceiptsHeader.CustomerID ")
-                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(eDebtorTransactionRecordType.Receipt), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND DebtorTrans.PaymentReferenceID = FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine("FROM FMS_CashReceiptsHeader ")
@@ -1508,7 +1508,7 @@ Public Class clsSyncConfig
 
 
                 stbSQL.AppendLine("IF NOT EXISTS(SELECT ID FROM FMS_DebtorTransaction WHERE DebtorID = " & typCashReceipt.CustomerID)
-                stbSQL.AppendLine(" AND TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(eDebtorTransactionRecordType.Receipt), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND PaymentReferenceID = " & typCashReceipt.ID & ")")
                 stbSQL.AppendLine("BEGIN")
 
@@ -1574,7 +1574,7 @@ Public Class clsSyncConfig
                 stbSQL.Clear()
                 stbSQL.AppendLine("SELECT DISTINCT FMS_CashReceiptsLines.CashReceiptsHeaderID ")
                 stbSQL.AppendLine(", (SELECT TOP 1 DebtorTrans.ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE DebtorID = FMS_CashReceiptsHeader.CustomerID ")
-                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(enumLANTAVIADebTransactionType.Payment), ReturnTypes.NumField1, False))
+                stbSQL.AppendLine(" AND DebtorTrans.TransactionTypeID = " & clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", CLng(eDebtorTransactionRecordType.Receipt), ReturnTypes.NumField1, False))
                 stbSQL.AppendLine(" AND DebtorTrans.PaymentReferenceID = FMS_CashReceiptsHeader.ID ")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine(" FROM FMS_CashReceiptsLines ")
