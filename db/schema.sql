@@ -1822,7 +1822,27 @@ CREATE TABLE [WMS_SupplierProduct] (
     [Ranking] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
     [MinOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductCode] NVARCHAR(100) NULL,
+    [ProductDescription] NVARCHAR(255) NULL,
+    [LeadTime] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FreightDetails] NVARCHAR(MAX) NULL,
+    [Comments] NVARCHAR(MAX) NULL,
+    [ApprovalStatusID] INT NOT NULL DEFAULT 0,
+    [ApprovedDate] DATETIME NULL,
+    [ReviewDate] DATETIME NULL,
+    [ApprovalNotes] NVARCHAR(MAX) NULL,
+    [DelivMo] INT NOT NULL DEFAULT 0,
+    [DelivTu] INT NOT NULL DEFAULT 0,
+    [DelivWe] INT NOT NULL DEFAULT 0,
+    [DelivTh] INT NOT NULL DEFAULT 0,
+    [DelivFr] INT NOT NULL DEFAULT 0,
+    [DelivSa] INT NOT NULL DEFAULT 0,
+    [DelivSu] INT NOT NULL DEFAULT 0,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0,
+    [TariffCode] NVARCHAR(50) NULL,
+    [ImportDutyPct] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PurchaseFreightPct] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [POSGroup] (
@@ -5962,5 +5982,62 @@ GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_CRM_NOTES',
     'SELECT * FROM (SELECT N.[ID], N.[TxnNo], N.[TxnDate], N.[Contact], N.[Reference], N.[Detail], N.[FollowupDate], N.[NextDueDate], ISNULL(A.[Name], '''') AS [AssignedTo], ISNULL(M.[Name], '''') AS [Manager] FROM [CRM_Notes] N LEFT JOIN [User] A ON A.[ID] = N.[AssignedToUserID] LEFT JOIN [User] M ON M.[ID] = N.[ManagerID]) AS [CRM_Notes]',
     'CRM note mail merge')
+GO
+-- Purchase order instructions (clsPurchaseOrderInstruction): the instructions printed on purchase orders, by warehouse and position. -- shared with orders
+CREATE TABLE [PurchaseOrderInstruction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Instruction] NVARCHAR(MAX) NULL,
+    [Sorting] INT NOT NULL DEFAULT 0,
+    [IsDefault] INT NOT NULL DEFAULT 0,
+    [IsAutoPrint] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrintPosition] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- The grids of a purchase order's lines, batches and lab tests (clsPurchaseOrderLine, clsPurchaseOrderBatchDetail,
+-- clsPurchaseOrderLabTest), which its printout lays out. -- shared with orders
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct',
+    'SELECT POL.[ID], POL.[LineNumber], POL.[PurchaseOrderID], POL.[ProductID], ISNULL(P.[Code], '''') AS [ProductCode], ISNULL(P.[ShortDescription], '''') AS [ProductShortDesc], POL.[ProductDesc], POL.[ProductUOMID], ISNULL(U.[Code], '''') AS [ProductUOMCode], POL.[QtyOrdered], POL.[SOHQtyOrdered], POL.[QtyReceived], POL.[QtyBackOrder], POL.[OriginalDate], POL.[UnitCost], POL.[LineExtendedCost], POL.[Tax], POL.[TaxID], POL.[LineTotal], POL.[Notes], POL.[ManufactJobID], '''' AS [ManufactJobCode] FROM [PurchaseOrderLine] POL LEFT JOIN [Product] P ON P.[ID] = POL.[ProductID] LEFT JOIN [Param] U ON U.[ID] = POL.[ProductUOMID] WHERE POL.[PurchaseOrderID] = %PurchaseOrderID%',
+    'POL.[LineNumber], POL.[ID]', 'Purchase order lines')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('grdPurchaseOrderBatches',
+    'SELECT B.[ID], B.[PurchaseOrderID], B.[PurchaseOrderLineID], B.[SerialBatch], B.[UseByDate], B.[MfgDate], B.[GradeID], ISNULL(G.[Code], '''') AS [GradeCode], B.[BinLocationID], B.[QtyOrdered], B.[QtyReceived], B.[UnitCost], B.[Notes] FROM [PurchaseOrderBatchDetail] B LEFT JOIN [Param] G ON G.[ID] = B.[GradeID] WHERE B.[PurchaseOrderID] = %PurchaseOrderID%',
+    'Purchase order batches')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('grdPurchaseOrder_LabTest',
+    'SELECT T.[ID], T.[PurchaseOrderLineID], T.[TestID], ISNULL(P.[Code], '''') AS [TestCode], ISNULL(P.[ShortDescription], '''') AS [TestDesc], T.[QtyOrdered], T.[QtyReceived], T.[UnitCost], T.[ExtCost], T.[TaxID], T.[TaxAmount], T.[LineTotal], T.[Notes] FROM [PurchaseOrderLabTest] T INNER JOIN [PurchaseOrderLine] POL ON POL.[ID] = T.[PurchaseOrderLineID] LEFT JOIN [Product] P ON P.[ID] = T.[TestID] WHERE POL.[PurchaseOrderID] = %PurchaseOrderID%',
+    'Purchase order lab tests')
+GO
+-- Barcode layouts by Code (clsBarCodeInfo): symbology, size and text of the barcodes printouts draw. -- shared with warehouse
+CREATE TABLE [BarCodeInfo] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [Symbology] INT NOT NULL DEFAULT 0,
+    [CharSet] INT NOT NULL DEFAULT 0,
+    [AutoModule] INT NOT NULL DEFAULT 0,
+    [ModuleWidth] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Orientation] INT NOT NULL DEFAULT 0,
+    [Alignment] INT NOT NULL DEFAULT 0,
+    [ShowText] INT NOT NULL DEFAULT 0,
+    [ShowParentheses] INT NOT NULL DEFAULT 0,
+    [Font] NVARCHAR(100) NULL,
+    [FontSize] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FontStyle] INT NOT NULL DEFAULT 0,
+    [TextAlignment] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [IsModified] INT NOT NULL DEFAULT 0
+)
 GO
 -- ==== End of the schema ====

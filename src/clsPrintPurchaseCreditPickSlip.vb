@@ -548,10 +548,10 @@ Public Class clsPrintPurchaseCreditPickSlip
 				stbSection.Replace("%Instructions%", HtmlEncode(.Instructions))
 				stbSection.Replace("%Reference%", HtmlEncode(.Reference))
 
-				skUseridClass.GetDetails(.EnteredByID, "", sUser, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+				skUseridClass.GetDetails(.EnteredByID, "", sUser, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 				stbSection.Replace("%EnteredByName%", HtmlEncode(sUser))
 
-				skUseridClass.GetDetails(.RequestedByID, "", sUser, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+				skUseridClass.GetDetails(.RequestedByID, "", sUser, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 				stbSection.Replace("%RequestedByName%", HtmlEncode(sUser))
 
 				stbSection.Replace("%Carrier%", HtmlEncode(_typCarrier.Code))

@@ -648,7 +648,7 @@ Public Class clsPrintPurchaseOrder
 
             'Get the name of the user who entered this order
             With _typPurchaseOrder
-                typUser.GetDetails(.EnteredByID, "", _sEnteredByDesc, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+                typUser.GetDetails(.EnteredByID, "", _sEnteredByDesc, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                 typUserInfo = New ICS_Security.cls_User
                 typUserInfo = ICS_Security.clsUser.GetUser(.EnteredByID)
                 _sEnteredByEmail = typUserInfo.Email
@@ -695,7 +695,7 @@ Public Class clsPrintPurchaseOrder
                 stbHeader.Replace("%UserEmail%", HttpUtility.HtmlEncode(_sEnteredByEmail))
                 _sAuthorisedByDesc = ""
                 If _bRequiresAuthorisation Then
-                    typUser.GetDetails(.AuthorisedByID, "", _sAuthorisedByDesc, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+                    typUser.GetDetails(.AuthorisedByID, "", _sAuthorisedByDesc, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                     stbHeader.Replace("%AuthorisedByName%", HttpUtility.HtmlEncode(_sAuthorisedByDesc))
                 End If
 

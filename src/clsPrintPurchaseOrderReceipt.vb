@@ -253,7 +253,7 @@ Public Class clsPrintPurchaseOrderReceipt
 
 			With _typPurchaseOrder
 				objCreditor.GetDetails(.SupplierID, sCreditorNo, sCreditorName, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
-				objUser.GetDetails(.EnteredByID, "", sUserName, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+				objUser.GetDetails(.EnteredByID, "", sUserName, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
 				stbHeader.Replace("%CompanyName%", System.Web.HttpUtility.HtmlEncode(_typCompanyInfo.Name))
 				stbHeader.Replace("%OrderNo%", .OrderNo & "-" & .BackOrderNo)

@@ -81,4 +81,29 @@ Public Class EmailQueueTests
         File.Delete(sFile & ".copy")
     End Sub
 
+    <Fact>
+    Public Sub SmsTemplateIsSavedAndADocumentsSmsIsLoggedOnceWithItsLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPendingID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim lTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CONSIGNMENT", EnumEmailAndExportType.Consignment_ForDebtor)
+        Dim typTemplate As New cls_SMSTemplate With {.TemplateName = "Delivery", .TemplateForID = lTypeID, .Message = "Your goods <<CONNOTE>> are on their way", .SMSSetupID = 2}
+
+        Assert.True(clsSMSTemplate.InsertSMSTemplate(typTemplate, typConnection))
+        Dim typReadTemplate As cls_SMSTemplate = clsSMSTemplate.GetSMSTemplate(" WHERE [TemplateName] = 'Delivery'", typConnection)
+        Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_ForDebtor, 42, typConnection, 7))
+        Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_ForDebtor, 42, typConnection, 7))
+        Dim typLog As cls_SMSLog = clsSMSLog.GetSMSLog(" WHERE [DocumentID] = 42", typConnection)
+        Assert.True(clsSMSLogLine.InsertSMSLogLine(New cls_SMSLogLine With {.SMSLogID = typLog.ID, .TelephoneNo = "0400 000 000", .StatusID = lPendingID, .AttemptNumber = 1}, typConnection))
+        Dim typLine As cls_SMSLogLine = clsSMSLogLine.GetSMSLogLine(" WHERE [SMSLogID] = " & typLog.ID, typConnection)
+
+        Assert.Equal("Your goods <<CONNOTE>> are on their way", typReadTemplate.Message)
+        Assert.True(clsSMSTemplate.SMSTemplateExistsForType(lTypeID, typConnection))
+        Assert.False(clsSMSTemplate.IsExist_TemplateFor(lTypeID, typReadTemplate.ID, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [SMSLog]").Tables(0).Rows.Count)
+        Assert.Equal(lTypeID, typLog.DocumentTypeID)
+        Assert.Equal(lPendingID, typLog.StatusID)
+        Assert.Equal("0400 000 000", typLine.TelephoneNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

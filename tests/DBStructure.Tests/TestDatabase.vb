@@ -28,11 +28,28 @@ Public Module TestDatabase
 
     ''' <summary>A new database file made from db/schema.sql: a copy of the one built for the first test of the run.</summary>
     Public Function CreateDatabase() As String
-        If _sTemplateFile Is Nothing Then _sTemplateFile = BuildDatabase()
+        If _sTemplateFile Is Nothing Then
+            _sTemplateFile = BuildDatabase()
+            KeepAppConfig()
+        End If
         Dim sFile As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".db")
         File.Copy(_sTemplateFile, sFile)
         Return sFile
     End Function
+
+    ''' <summary>
+    ''' Mono's System.Web, on its first use (the printouts' HttpUtility), puts its own configuration
+    ''' system in place of the process's, which no longer reads this assembly's App.config, so the
+    ''' provider setting would be lost for every later test. System.Web is made to switch here, once,
+    ''' and the process's own configuration system is put back.
+    ''' </summary>
+    Private Sub KeepAppConfig()
+        Dim fldSystem As Reflection.FieldInfo = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        If fldSystem Is Nothing Then Return
+        Dim objOwn As Object = fldSystem.GetValue(Nothing)
+        System.Web.HttpUtility.HtmlEncode("")
+        fldSystem.SetValue(Nothing, objOwn)
+    End Sub
 
     ''' <summary>Makes a new database file from db/schema.sql, one GO-separated batch at a time, and returns its path.</summary>
     Private Function BuildDatabase() As String
