@@ -82,7 +82,7 @@ Public Class CommonGetDetails
                 Case Else
                     ' With nothing to search by, or a search value without its column, this
                     ' returns False before querying.
-                    If sCode = "" And sSearch1 = "" And sSearch2 = "" Then
+                    If If(eSearch = eSearchField.Description, sDescription, sCode) = "" And sSearch1 = "" And sSearch2 = "" Then
                         Exit Function
                     End If
                     sSQL = sSQL & " WHERE "

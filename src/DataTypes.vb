@@ -516,10 +516,10 @@ Public Class clsModulesInstalled
 
             strSql = " SELECT  " & vbCrLf
             strSql &= " CP.FieldName AS ModuleName "
-            strSql &= " ,Param_1.Flagfield1 AS ModuleActive "
+            strSql &= " ,Param_1.NumField1 AS ModuleActive "
             strSql &= " FROM ClientPreferences CP " & vbCrLf
             ' Param picks the group row by code MODULES_INSTALLED. Param_1 resolves each
-            ' preference's DefaultID, and its Flagfield1 = 1 marks the module active.
+            ' preference's DefaultID, a YESNO row whose NumField1 = 1 (Yes) marks the module active.
             strSql &= " INNER JOIN Param ON CP.GroupNameID = Param.ID " & vbCrLf
             strSql &= " INNER JOIN Param AS Param_1 ON CP.DefaultID = Param_1.ID " & vbCrLf
             strSql &= "    WHERE Param.Code = 'MODULES_INSTALLED' "

@@ -21,7 +21,7 @@ Public Class clsGetNumbersFromGivenSum
     End Function
 
     Private Sub RecursiveSolve(ByRef lstResult As List(Of List(Of Decimal)), ByVal decGoal As Decimal, ByVal decCurrentSum As Decimal, ByVal lstIncluded As List(Of Decimal), ByVal lstNotIncluded As List(Of Decimal), ByVal iStartIndex As Integer, ByVal typConnection As clsConnectionVars)
-        For i As Integer = iStartIndex To lstNotIncluded.Count - 2
+        For i As Integer = iStartIndex To lstNotIncluded.Count - 1
             Dim decCurrent As Decimal = lstNotIncluded(i)
             ' Decimal comparison is exact; no rounding tolerance applies.
             If decCurrentSum + decCurrent = decGoal Then
@@ -39,8 +39,8 @@ Public Class clsGetNumbersFromGivenSum
                 Dim lstNewCase As New List(Of Decimal)
                 lstNewCase.AddRange(lstNotIncluded)
                 lstNewCase.Remove(decCurrent)
-                iStartIndex += 1
-                RecursiveSolve(lstResult, decGoal, decCurrentSum + decCurrent, lstNewCustomCaseList, lstNewCase, iStartIndex, typConnection)
+                ' With the current number removed, the numbers after it now start at index i.
+                RecursiveSolve(lstResult, decGoal, decCurrentSum + decCurrent, lstNewCustomCaseList, lstNewCase, i, typConnection)
             End If
         Next
     End Sub

@@ -40,7 +40,7 @@ Public Class clsSubLicensing
 
 			dtsParams = typConnection.dbcConnector.GetDataSet(sSQL)
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsParams)
-				Case DBConnector.TrueFalseErrorType.True
+				Case DBConnector.TrueFalseErrorType.False
 					For Each drwSubLicense As DataRowView In dtsParams.Tables(0).DefaultView
 						Dim tmpSubLicence As New cls_ICSSublicenseInfo
 						Dim iICSLicenseMode As ICS_Enums.ICSLicensingMode = Nothing
@@ -64,7 +64,7 @@ Public Class clsSubLicensing
 						lResults.Add(tmpSubLicence)
 					Next
 
-				Case DBConnector.TrueFalseErrorType.False
+				Case DBConnector.TrueFalseErrorType.True
 					' dataset empty - do nothing
 				Case DBConnector.TrueFalseErrorType.Error
 					' Manage Error

@@ -303,7 +303,7 @@ Public Class clsSync
         Try
             sbSyncSQL.AppendLine("IF EXISTS (SELECT [GUID] FROM ")
             sbSyncSQL.AppendLine("[" + syncConfig.TableName + "]")
-            sbSyncSQL.AppendLine(" WHERE GUID = " + typConnection.dbcConnector.Str2SQL(row("GUID")) + ")")
+            sbSyncSQL.AppendLine(" WHERE GUID = " + typConnection.dbcConnector.Str2SQL(row("GUID").ToString) + ")")
             sbSyncSQL.AppendLine("BEGIN ")
             sbSyncSQL.AppendLine("UPDATE")
             sbSyncSQL.AppendLine("[" + syncConfig.TableName + "]")
@@ -311,7 +311,7 @@ Public Class clsSync
             Dim updateSQL As String = GetUpdateSQL(typConnection, row, syncConfig)
             sbSyncSQL.Append(updateSQL)
             sbSyncSQL.AppendLine(" WHERE ")
-            sbSyncSQL.AppendLine(" GUID = " & typConnection.dbcConnector.Str2SQL(row("GUID")))
+            sbSyncSQL.AppendLine(" GUID = " & typConnection.dbcConnector.Str2SQL(row("GUID").ToString))
             sbSyncSQL.AppendLine("AND UpdateDateTimeOffset < " & QuoteSQLText(row("UpdateDateTimeOffset")))
             sbSyncSQL.AppendLine("END ")
             sbSyncSQL.AppendLine("ELSE ")
@@ -359,7 +359,7 @@ Public Class clsSync
                         ''This Case is all Numbers.. it does not lookup via GUID
                         If fieldAtt.GUIDLookup = False And fieldAtt.LookUpFieldName = "" Then
 
-                            v = row(strFieldName)
+                            v = row(strFieldName).ToString
                             v2 = GetValue(typConnection, methodField, v, row, syncConfig)
                             If fieldAtt.DBFieldDataType = String.Empty Then
                                 sbSyncSQLValues.AppendLine(v2 + ",")
@@ -581,13 +581,11 @@ Public Class clsSync
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                         syncResult.IsSuccessful = False
                         syncResult.Message = typConnection.dbcConnector.GetErrorException.ToString
-                        syncResultList.Add(syncResult)
                     End If
 
                 Catch ex As Exception
                     syncResult.IsSuccessful = False
                     syncResult.Message = ex.ToString
-                    syncResultList.Add(syncResult)
                 End Try
                 syncResultList.Add(syncResult)
             Next

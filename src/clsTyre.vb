@@ -94,7 +94,7 @@ Public Class clsTyre
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)       'Test the result of DatasetIsEmpty.
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     ' Only the row at lRow is read. The default 0 takes the first row of the first
                     ' table.
                     With dtsDataset.Tables(0).Rows(lRow)							'Create a temporary DataRow object.
@@ -598,9 +598,9 @@ Public Class clsTyre
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                     Return True
                 Case DBConnector.TrueFalseErrorType.False
-                    Return False
-                Case DBConnector.TrueFalseErrorType.True
                     Return True
+                Case DBConnector.TrueFalseErrorType.True
+                    Return False
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex)

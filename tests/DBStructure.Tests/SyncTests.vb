@@ -63,4 +63,33 @@ Public Class SyncTests
         Assert.Equal("", typServer.chlHandler.GetMessageHistory)
     End Sub
 
+    <Fact>
+    Public Sub RowsWithTypedGuidsAreWrittenAtTheSiteOnceEach()
+        Dim typServer = TestDatabase.Connect()
+        Dim gHost As Guid = Guid.NewGuid
+        Exec(typServer, "INSERT INTO [Param] ([Param], [Code], [NumField1], [GUID]) VALUES ('SYNCCONFIG_PROCESS_HOST', 'SERVER', 2, @p0)", gHost.ToString)
+        Dim typServerConfig = LoadSyncConfig(typServer, "DBStructure.cls_SyncConfigProcess")
+        Exec(typServer, "INSERT INTO [SyncConfigProcess] ([SyncConfigId], [HostId], [RunModeId], [SequenceNo], [MethodName], [GUID], [UpdateDateTimeOffset]) VALUES (@p2, @p1, 0, 3, 'DBStructure.clsSyncConfig.PostProcessSyncFixScripts', @p0, '2024-05-01 10:00:00 +10:00')", Guid.NewGuid.ToString, typServer.dbcConnector.Identity, typServerConfig.ID)
+        Dim dsSent As DataSet = New clsSync().GetDataToSync(typServer, typServerConfig, 10, Guid.Empty, New List(Of icsSync.cls_Sync.SyncFilter), Nothing).Data
+        ' The rows arrive with their GUID typed as SQL Server's uniqueidentifier.
+        Dim dsArrived As DataSet = dsSent.Clone()
+        dsArrived.Tables(0).Columns("GUID").DataType = GetType(Guid)
+        For Each drwSent As DataRow In dsSent.Tables(0).Rows
+            dsArrived.Tables(0).Rows.Add(drwSent.ItemArray.Select(Function(v, i) If(dsSent.Tables(0).Columns(i).ColumnName = "GUID", CObj(New Guid(v.ToString)), v)).ToArray)
+        Next
+        ' The site knows the host parameter and the config by their GUIDs.
+        Dim typSite = TestDatabase.Connect()
+        Exec(typSite, "INSERT INTO [Param] ([Param], [Code], [NumField1], [GUID]) VALUES ('SYNCCONFIG_PROCESS_HOST', 'SERVER', 2, @p0)", gHost.ToString)
+        Exec(typSite, "INSERT INTO [SyncConfig] ([ClassName], [GUID], [SyncInterval], [ChunkSizeGET]) VALUES ('DBStructure.cls_SyncConfigProcess', @p0, 5, 10)", typServerConfig.GUID.ToString)
+        Dim dtConfig As DataTable = typSite.dbcConnector.GetDataTable(clsSyncConfig.GetSQL_SyncConfigExtra(typSite, typServerConfig.GUID.ToString))
+        Dim typSiteConfig = clsSyncConfig.GetSyncConfigSingle(typSite, dtConfig.Rows(0))
+
+        Dim lstResults As List(Of icsSync.cls_Sync.SyncResult) = New clsSync().SyncUpdate(typSite, dsArrived, typSiteConfig)
+
+        Assert.Equal(1, lstResults.Count)
+        Assert.True(lstResults(0).IsSuccessful, lstResults(0).Message)
+        Assert.Equal("DBStructure.clsSyncConfig.PostProcessSyncFixScripts", typSite.dbcConnector.GetDataTable("SELECT [MethodName] FROM [SyncConfigProcess]").Rows(0)(0).ToString)
+        Assert.Equal("", typSite.chlHandler.GetMessageHistory)
+    End Sub
+
 End Class
