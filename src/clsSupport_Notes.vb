@@ -807,6 +807,8 @@ Public Class clsSupport_Notes
 
             With GetSupport_Notes
                 .IncidentDetail = clsSupportIncidentDetail.GetSupportIncidentDetail(" WHERE SupportNotesID = " & .ID, typConnection)
+                Dim dtsLines As DataSet = clsSupportLine.GetSupportLines(.ID, eSupportLineType.ACTUAL, typConnection)
+                .SupportLines = Enumerable.Range(0, dtsLines.Tables(0).Rows.Count).Select(Function(i) clsSupportLine.Populate_SupportLine(dtsLines, eSupportLineType.ACTUAL, typConnection, i)).ToArray()
             End With
 
         Catch ex As Exception

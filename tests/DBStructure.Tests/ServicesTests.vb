@@ -143,7 +143,7 @@ Public Class ServicesTests
         clsSupport_StatusVariables.LoadData(typConnection)
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .Detail = "The label printer stopped.",
                                                    .TxnDate = #2026-06-01#, .TxnTime = #2026-06-01 14:05:30#, .StatusID = clsSupport_StatusVariables.lStatusID_Received}
-        typNote.SupportLines = {New cls_SupportLine With {.LineDetail = "Called the customer", .Hours = 0.5, .TransactionDate = #2026-06-01#}}
+        typNote.SupportLines = {New cls_SupportLine With {.LineType = ICS_Enums.eSupportLineType.ACTUAL, .LineDetail = "Called the customer", .Hours = 0.5, .TransactionDate = #2026-06-01#}}
         typNote.SupportTasks.Add(0, New cls_SupportTask With {.Detail = "Replace the cable", .AssignedTo = 4})
 
         Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
@@ -157,6 +157,11 @@ Public Class ServicesTests
         Assert.Equal("Printer offline", typRead.NoteDescription)
         Assert.Equal(clsSupport_StatusVariables.lStatusID_Received, typRead.StatusID)
         Assert.Equal("Replace the cable", clsSupportTask.GetSupportTask(" WHERE [SupportNotesID] = " & typNote.ID, typConnection).Detail)
+        Assert.Equal(1, dbc.GetDataSet("SELECT [ID] FROM [SupportLine] WHERE [SupportNoteID] = " & typNote.ID).Tables(0).Rows.Count)
+        ' A note read back keeps its lines through an update.
+        Assert.Equal({"Called the customer"}, typRead.SupportLines.Select(Function(x) x.LineDetail).ToArray())
+        typRead.NoteDescription = "Printer offline again"
+        Assert.True(clsSupport_Notes.UpdateSupport_Notes(typRead, False, False, New List(Of KeyValuePair(Of String, String)), typConnection))
         Assert.Equal(1, dbc.GetDataSet("SELECT [ID] FROM [SupportLine] WHERE [SupportNoteID] = " & typNote.ID).Tables(0).Rows.Count)
         ' A note saved with another status than Open shows Open first, then its status, both at the note's time.
         Dim dtsHistory As DataSet = dbc.GetDataSet("SELECT [StatusID], [StatusChangedDate] FROM [SupportStatusHistory] WHERE [SupportNoteID] = " & typNote.ID & " ORDER BY [ID]")
@@ -216,6 +221,84 @@ Public Class ServicesTests
         Assert.Equal(#2026-07-15#, typNext.NextDueDate)
         Assert.Equal("Jo", typNext.Contact)
         Assert.Equal("", typNext.Detail)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub NumbersThatMakeTheGivenSumAreFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Dim lstFound = New clsGetNumbersFromGivenSum().GetNumbersFromGivenSum(10D, New List(Of Decimal) From {3D, 7D}, typConnection)
+        Dim lstThree = New clsGetNumbersFromGivenSum().GetNumbersFromGivenSum(9D, New List(Of Decimal) From {2D, 5D, 4D, 3D}, typConnection)
+
+        Assert.Equal({"3,7"}, lstFound.Select(Function(l) String.Join(",", l)).ToArray())
+        Assert.Equal({"2,4,3", "5,4"}, lstThree.Select(Function(l) String.Join(",", l)).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub EverySubLicenceLimitIsRead()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [Active]) VALUES ('ICS_SUB_LICENSING', 'POS', 'Point of sale', 2, 5, 1), ('ICS_SUB_LICENSING', 'WEB', 'Web portal', 1, -3, 1)"))
+
+        Dim lstLimits As List(Of clsSubLicensing.cls_ICSSublicenseInfo) = clsSubLicensing.GetSubLicenseUserLimits(typConnection)
+
+        ' By mode; a negative limit counts as none.
+        Assert.Equal({"WEB:0", "POS:5"}, lstLimits.Select(Function(x) x.Code & ":" & x.MaxUsers).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ARecordIsFoundByItsDescriptionAlone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lID As Long = TestDatabase.AddParam(typConnection, "STATE", "NSW", 0)
+        Dim lFound As Long, sCode As String = "", sDescription As String = "NSW"
+
+        Assert.True(New CommonGetDetails(typConnection).GenericGetDetails(lFound, sCode, sDescription, "", "", AdvancedTextBox.eSearchField.Description, "Param", "Code", "Description"))
+        Assert.Equal(lID, lFound)
+        Assert.Equal("NSW", sCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SupervisorSignsInOnlyWithTheFunctionOfTheLevel()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector
+        Dim sPassword As String = "meg" & "ý" & "secret"
+        Mod_GlobalVariables.gEncryption.Encrypt(sPassword)
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [Password]) VALUES ('MEG', 'Meg Hart', @Password)", New Hashtable From {{"@Password", sPassword}}))
+        Dim lUserID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FunctionGroup] ([Code], [Description]) VALUES ('POSMGR', 'POS managers')"))
+        Dim colParameters As New Hashtable From {{"@UserID", lUserID}, {"@GroupID", dbc.Identity}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [Function] ([Code], [Description]) VALUES ('mnuPOSManagerOverride', 'POS manager override'), ('mnuQATouchScreenSupervisor', 'QA supervisor')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [UserGroup] ([Code]) VALUES ('STORE')"))
+        colParameters.Add("@UserGroupID", dbc.Identity)
+        Assert.True(dbc.ExecSQL("INSERT INTO [User_UserGroup] ([UserID], [UserGroupID]) VALUES (@UserID, @UserGroupID)", colParameters))
+        Assert.True(dbc.ExecSQL("INSERT INTO [UserGroup_FunctionGroup] ([UserGroupID], [FunctionGroupID]) VALUES (@UserGroupID, @GroupID)", colParameters))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Function_FunctionGroup] ([FunctionID], [FunctionGroupID]) SELECT [ID], @GroupID FROM [Function] WHERE [Code] = 'mnuPOSManagerOverride'", colParameters))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, lUserID)
+        Dim lConfirmedID As Long
+
+        Assert.True(clsUserAuthentication.SupervisorLogin("meg", "secret", EnumUserAuthenticationLevel.POSManager, lConfirmedID, typConnection))
+        Assert.Equal(lUserID, lConfirmedID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' The user holds no QA supervisor function, so that level is refused.
+        Assert.False(clsUserAuthentication.SupervisorLogin("meg", "secret", EnumUserAuthenticationLevel.QualityAssuranceSupervisor, lConfirmedID, typConnection))
+        Assert.Equal(0L, lConfirmedID)
+    End Sub
+
+    <Fact>
+    Public Sub AuditStandardMessageIsInsertedOnceAndFoundAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typMessage As New cls_AuditLog_StandardMessage With {.SourceEnum = 3, .ActionEnum = 2, .OldValue = "Open", .NewValue = "Closed", .DefaultDescription = "Status changed", .Description = "Status changed from Open to Closed"}
+
+        Dim lID As Long = clsAuditLog_StandardMessage.GetID_InsertIfNew(typConnection, typMessage)
+        Dim typAgain As New cls_AuditLog_StandardMessage With {.SourceEnum = 3, .ActionEnum = 2, .OldValue = "Open", .NewValue = "Closed"}
+
+        Assert.True(lID > 0)
+        Assert.Equal(lID, clsAuditLog_StandardMessage.GetID_InsertIfNew(typConnection, typAgain))
+        Assert.Equal("Status changed from Open to Closed", typAgain.Description)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [AuditLog_StandardMessage]").Tables(0).Rows.Count)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
