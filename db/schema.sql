@@ -74,11 +74,11 @@ CREATE TABLE [ClientPreferences] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [GroupNameID] INT NOT NULL,
     [FieldName] NVARCHAR(100) NOT NULL,
-    [DefaultID] INT NULL,
+    [DefaultID] INT NOT NULL DEFAULT 0,
     [DefaultCode] NVARCHAR(100) NULL,
     [DefaultDesc] NVARCHAR(255) NULL,
-    [Hide] INT NULL,
-    [Mandatory] INT NULL,
+    [Hide] INT NOT NULL DEFAULT 0,
+    [Mandatory] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL
 )
 GO

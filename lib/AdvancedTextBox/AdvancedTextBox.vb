@@ -94,11 +94,12 @@ Public Class AdvancedTextBox
     ''' box takes its ID, code and description; otherwise ID becomes 0 and the typed text stays.
     ''' </summary>
     Public Function Lookup(eSearch As eSearchField) As Boolean
-        If DetailsObject Is Nothing OrElse SuppressLookup Then Return False
+        If SuppressLookup Then Return False
+        If DetailsObject Is Nothing AndAlso (ParamName = "" OrElse CentralHandler Is Nothing) Then Return False
         Dim lID = _lID
         Dim sCode = _sCode
         Dim sDescription = _sDescription
-        If DetailsObject.GetDetails(lID, sCode, sDescription, SearchField1Value, SearchField2Value, eSearch, CentralHandler) Then
+        If If(DetailsObject Is Nothing, GetParamDetails(lID, sCode, sDescription, eSearch), DetailsObject.GetDetails(lID, sCode, sDescription, SearchField1Value, SearchField2Value, eSearch, CentralHandler)) Then
             _sCode = If(sCode, "")
             _sDescription = If(sDescription, "")
             SetID(lID)
@@ -107,6 +108,34 @@ Public Class AdvancedTextBox
         End If
         SetID(0)
         Return False
+    End Function
+
+    ''' <summary>
+    ''' A box with ParamName and no DetailsObject looks its record up among the [Param] rows of that
+    ''' list, by ID, Code or Description; True only for exactly one match.
+    ''' </summary>
+    Private Function GetParamDetails(ByRef lID As Long, ByRef sCode As String, ByRef sDescription As String, eSearch As eSearchField) As Boolean
+        Try
+            Dim dbc = CentralHandler.DatabaseObject
+            Dim sSQL As String = "SELECT [ID], [Code], [Description] FROM [Param] WHERE [Param] = " & dbc.Str2SQL(ParamName) & " AND "
+            Select Case eSearch
+                Case eSearchField.ID : sSQL &= "[ID] = " & lID.ToString
+                Case eSearchField.Code : sSQL &= "[Code] = " & dbc.Str2SQL(sCode)
+                Case Else : sSQL &= "[Description] = " & dbc.Str2SQL(sDescription)
+            End Select
+            Dim dtsParam As DataSet = dbc.GetDataSet(sSQL)
+            If dtsParam Is Nothing OrElse dtsParam.Tables.Count = 0 Then Throw dbc.GetErrorException
+            If dtsParam.Tables(0).Rows.Count <> 1 Then Return False
+            With dtsParam.Tables(0).Rows(0)
+                lID = CLng(.Item("ID"))
+                sCode = .Item("Code").ToString
+                sDescription = .Item("Description").ToString
+            End With
+            Return True
+        Catch ex As Exception
+            CentralHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            Return False
+        End Try
     End Function
 
     ''' <summary>

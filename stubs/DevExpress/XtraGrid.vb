@@ -5,9 +5,16 @@ Namespace XtraGrid
     ''' <summary>A grid control showing its DataSource through its MainView.</summary>
     Partial Public Class GridControl
         Inherits UserControl
+        Implements ISupportInitialize
         Private _dataSource As Object
         Private _mainView As Views.Base.BaseView
         Public ReadOnly Property RepositoryItems As New XtraEditors.Repository.RepositoryItemCollection
+
+        ''' <summary>The designer's initialisation brackets; nothing is deferred.</summary>
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
 
         Public Property DataSource As Object
             Get
@@ -90,6 +97,12 @@ Namespace XtraGrid.Views.Base
     ''' <summary>The view a GridControl shows its data through.</summary>
     Partial Public MustInherit Class BaseView
         Inherits Component
+        Implements ISupportInitialize
+        ''' <summary>The designer's initialisation brackets; nothing is deferred.</summary>
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
         Public Property GridControl As GridControl
         Friend MustOverride Sub OnDataSourceChanged()
         Public Overridable Sub RefreshData()

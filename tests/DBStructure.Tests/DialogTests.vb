@@ -1,0 +1,65 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' The dialogs (src/frm*.vb), opened as their callers open them, under Xvfb.
+''' </summary>
+Public Class DialogTests
+
+    <Fact>
+    Public Sub CostUpdateProductSelectionOpensOnACopyAndHandsBackTheTicks()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dtbProducts As New DataTable
+        dtbProducts.Columns.Add("Selected", GetType(Integer))
+        dtbProducts.Columns.Add("ProductCode", GetType(String))
+        dtbProducts.Columns.Add("CustomerCode", GetType(String))
+        dtbProducts.Rows.Add(1, "WIDGET", "ACME")
+        dtbProducts.Rows.Add(1, "BOLT", "ACME")
+        Dim dtvProducts As New DataView(dtbProducts)
+
+        Using frmProducts As New frmCostUpdatePromptProd
+            frmProducts.ConnectionObject = typConnection
+            frmProducts.UpdateProducts = dtvProducts
+            frmProducts.Show()
+            ' As the user does: untick the first product shown, then Save.
+            Dim dtvShown As DataView = CType(CType(frmProducts.Controls("grdProducts"), DevExpress.XtraGrid.GridControl).DataSource, DataView)
+            dtvShown(0)("Selected") = 0
+            CType(frmProducts.Controls("btnSave"), Button).PerformClick()
+
+            ' The caller's rows stay as they were; the dialog hands back its sorted copy.
+            Assert.Equal(Windows.Forms.DialogResult.OK, frmProducts.DialogResult)
+            Assert.Equal({"BOLT", "WIDGET"}, frmProducts.UpdateProducts.Cast(Of DataRowView).Select(Function(r) r("ProductCode").ToString).ToArray())
+            Assert.Equal(0, CInt(frmProducts.UpdateProducts(0)("Selected")))
+            Assert.Equal(1, CInt(dtbProducts.Rows(1)("Selected")))
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ClientPreferencesShowTheSavedDefaultAndSaveANewOne()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "DELIVERY", 0)
+        Dim lNswID As Long = TestDatabase.AddParam(typConnection, "STATE", "NSW", 0)
+        Dim lVicID As Long = TestDatabase.AddParam(typConnection, "STATE", "VIC", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [Active], [LastUpdated]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'DEFAULT_STATE', 'Default state', @Group, 'STATE', 1, @Now)", New Hashtable From {{"@Group", lGroupID}, {"@Now", Now}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID], [LastUpdated]) VALUES (@Group, 'DEFAULT_STATE', @Nsw, @Now)", New Hashtable From {{"@Group", lGroupID}, {"@Nsw", lNswID}, {"@Now", Now}}))
+
+        Using frmPreferences As New frmClientPreferences(typConnection) With {.Mode = ICS_Enums.enumFormOpeningMode.FormMode_EDIT, .GroupNameID = lGroupID, .GroupName = "Delivery"}
+            frmPreferences.Show()
+            Dim txtDefault As AdvancedTextBox.AdvancedTextBox = CType(frmPreferences.Controls.Find("txtDefault_DEFAULT_STATE", True).Single(), AdvancedTextBox.AdvancedTextBox)
+
+            ' The saved default is looked up in its parameter list.
+            Assert.Equal(lNswID, txtDefault.ID)
+            Assert.Equal("NSW", txtDefault.Code)
+            txtDefault.Text = "VIC"
+            Assert.True(txtDefault.LookupCode())
+            CType(frmPreferences.Controls.Find("btnSave", True).Single(), Button).PerformClick()
+        End Using
+
+        Dim drwSaved As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [DefaultID], [DefaultCode] FROM [ClientPreferences] WHERE [FieldName] = 'DEFAULT_STATE'").Tables(0).Rows(0)
+        Assert.Equal(lVicID, CLng(drwSaved("DefaultID")))
+        Assert.Equal("VIC", drwSaved("DefaultCode").ToString)
+        ' The handler kept only the save's confirmation.
+        Assert.Matches("^\S+ \S+ stdSaved$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
