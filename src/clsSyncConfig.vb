@@ -209,7 +209,7 @@ Public Class clsSyncConfig
             ' Get Class Property Fields
             Dim Class_Properties = Class_Type.GetProperties()
             For Each PropertyInfo In Class_Properties
-                Dim ClassSyncConfigField = DirectCast(PropertyInfo.GetCustomAttributes(True).Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
+                Dim ClassSyncConfigField = DirectCast(PropertyInfo.GetCustomAttributes().Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
                 If ClassSyncConfigField IsNot Nothing Then
                     Dim neClassSyncConfigField As New icsSync.cls_Sync.ClassField
                     neClassSyncConfigField.Name = PropertyInfo.Name
@@ -231,7 +231,7 @@ Public Class clsSyncConfig
             ' Get Class Variable Fields
             Dim Class_Variables = Class_Type.GetFields()
             For Each FieldInfo In Class_Variables
-                Dim ClassSyncConfigField = DirectCast(FieldInfo.GetCustomAttributes(True).Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
+                Dim ClassSyncConfigField = DirectCast(FieldInfo.GetCustomAttributes().Where(Function(p) p.TypeId Is GetType(Global.icsSync.cls_Sync.Field)).FirstOrDefault, icsSync.cls_Sync.Field)
                 If ClassSyncConfigField IsNot Nothing Then
                     Dim neClassSyncConfigField As New icsSync.cls_Sync.ClassField
                     neClassSyncConfigField.Name = FieldInfo.Name
@@ -1026,7 +1026,7 @@ Public Class clsSyncConfig
 
             Dim dtsResults As DataSet
 
-            Dim lTransID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Invoice), ReturnTypes.NumField1, False)
+            Dim lTransID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Debtor_Invoice), ReturnTypes.NumField1, False)
             Dim typInvoice As cls_FMS_InvoiceHeader
 
             For Each typSyncResult In lstProcessResults
@@ -1214,9 +1214,9 @@ Public Class clsSyncConfig
             stbSQL.AppendLine(GetSQL_GUIDValues(lstProcessResults))
             stbSQL.AppendLine(") AS RESULTS(GUID) ON RESULTS.GUID = SalesOrderLine.GUID ")
 
-            stbSQL.AppendLine(" WHERE SalesOrder.OperationalStatusID IN (" & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Complete), ReturnTypes.NumField1, False))
-            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Invoiced), ReturnTypes.NumField1, False))
-            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(enumLANTAVIAStockStatus.Action), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine(" WHERE SalesOrder.OperationalStatusID IN (" & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(eSalesOrdPhysicalStatus.Complete), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(eSalesOrdPhysicalStatus.Invoiced), ReturnTypes.NumField1, False))
+            stbSQL.AppendLine("," & clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", CLng(eSalesOrdPhysicalStatus.Action), ReturnTypes.NumField1, False))
             stbSQL.AppendLine(")")
 
             typConnection.dbcConnector.ExecSQL(stbSQL.ToString)
@@ -1673,9 +1673,9 @@ Public Class clsSyncConfig
                 stbSQL.AppendLine("SELECT FMS_DebtorJournal.* ")
                 stbSQL.AppendLine(", (SELECT TOP 1 ID FROM FMS_DebtorTransaction AS DebtorTrans WHERE ")
                 stbSQL.AppendLine("(FMS_DebtorJournal.InvoiceID > 0 AND DebtorTrans.DocumentReferenceID = FMS_DebtorJournal.InvoiceID AND DebtorTrans.PaymentReferenceID = FMS_DebtorJournal.ID")
-                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Invoice), ReturnTypes.NumField1, False) & ")")
+                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Debtor_Invoice), ReturnTypes.NumField1, False) & ")")
                 stbSQL.AppendLine(" OR (FMS_DebtorJournal.InvoiceID = 0 AND DebtorTrans.DocumentReferenceID = FMS_DebtorJournal.ID ")
-                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(enumLANTAVIAInvoiceStatus.Journal), ReturnTypes.NumField1, False) & ")")
+                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Journal), ReturnTypes.NumField1, False) & ")")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine("FROM FMS_DebtorJournal ")
                 stbSQL.AppendLine(" WHERE FMS_DebtorJournal.JournalUpdated = " & DBConnector.YesNoType.Yes)
@@ -1694,7 +1694,7 @@ Public Class clsSyncConfig
 
                         typJournal = clsDebtorJournal.Populate_FMS_DebtorJournal(dtsResults, typConnection, intCount)
 
-                        typJournal.StatusID = clsParamVar.GetID(typConnection, "JOURNAL_STATUS", CLng(enumLANTAVIAJournalStatus.Outstanding), ReturnTypes.NumField1, False)
+                        typJournal.StatusID = clsParamVar.GetID(typConnection, "JOURNAL_STATUS", CLng(eJournalStatus.Entered), ReturnTypes.NumField1, False)
                         If clsSyncPostJournal.UpdateJournal(typJournal.ID, False, typJournal, False) = False Then
                             blnSuccess = False
                         End If

@@ -81,37 +81,10 @@ Public Enum eSupportLineType
     ACTUAL = 1
 End Enum
 
-''' <summary>The failed result of DBConnector's DatasetIsEmpty (-1).</summary>
-Public Enum ErrorTrueFalse
-    ErrorFound = -1
-End Enum
-
-''' <summary>DatasetIsEmpty's answer to "is the data set empty": 1 empty, 0 holding rows.</summary>
-Public Enum TrueFalse
-    [False] = 0
-    [True] = 1
-End Enum
-
-''' <summary>The result of DBConnector's DatasetIsEmpty: -1 failed, 0 holds rows, 1 empty.</summary>
-Public Enum enumDatasetEmptyResult
-    DatabaseError = -1
-    IsNotEmpty = 0
-    IsEmpty = 1
-End Enum
-
 ''' <summary>The Numfield1 of an INTERNAL_PRICING_CODE parameter row.</summary>
 Public Enum eInternalPricingCodes
     FuelLevy = 1
     TransportConMin = 2
-End Enum
-
-''' <summary>
-''' The Numfield1 of a CUSTOMER_ORDER_PHYSICAL_STATUS row; Merged is 11 as in DBStructure's
-''' eCustOrdPhysicalStatus, Deleted follows it.
-''' </summary>
-Public Enum enumCustomerOrderPhysicalStatus
-    Merged = 11
-    Deleted = 12
 End Enum
 
 ''' <summary>Parameter names (the Param column of the PARAM table).</summary>
@@ -129,35 +102,19 @@ Public Class enumDefaultValues
     Public Const SERVICE_CHARGES As String = "SERVICE_CHARGES"
 End Class
 
-''' <summary>The Numfield1 of a SERVICE_CODE_TYPE parameter row.</summary>
-Public Enum enumServiceCodeTypes
-    Transport = 1
-End Enum
-
-''' <summary>TaskSchedule.TaskType of the data wizard's tasks (DBStructure's eTaskType 38 and 39).</summary>
-Public Enum EnumTaskScheduleTaskTypes
-    PrintFrom_DataWizzardReportFormat = 38
-    CreateFromForm_ExportFormat = 39
-End Enum
-
-''' <summary>The Numfield1 of an MFG_JOB_STATUS parameter row (6 is the forecast status).</summary>
+''' <summary>The Numfield1 of an MFG_JOB_STATUS parameter row, as DBStructure's clsMFGJob reads it: 3 scheduled, 5 in
+''' production, 6 completed, -1 cancelled.</summary>
 Public Enum MFG_JOB_STATUS
+    Cancelled = -1
     Issued = 1
     On_Job = 2
-    STARTED = 3
+    Scheduled = 3
     PART_ALLOCATED = 4
-    CLOSED = 5
-    Cancelled = 7
-End Enum
-
-''' <summary>
-''' The Numfield1 of a CHASSIS_STATUS parameter row, as in DBStructure's eChassisStatus
-''' (Invoice 2, InStock 3, Consignment 4).
-''' </summary>
-Public Enum ChassisStatus
-    Sold = 2
-    InStock = 3
-    OnConsignment = 4
+    STARTED = 5
+    CLOSED = 6
+    Forecast = 7
+    PartialCompletion = 8
+    UPDATED = 9
 End Enum
 
 ''' <summary>A line index that means "no line": the chassis is unlinked from its sales order line.</summary>
@@ -180,19 +137,6 @@ Public Enum eValAdvText
     EnforceEmptyAndExact = 3
 End Enum
 
-''' <summary>The Numfield1 of a SALES_ORDER_PHYSICAL_STATUS parameter row.</summary>
-Public Enum enumLANTAVIAStockStatus
-    Action = 1
-    Complete = 2
-    Invoiced = 3
-End Enum
-
-''' <summary>The Numfield1 of a DOCUMENT_REF_TYPE row, as in DBStructure's eDocumentReferenceType.</summary>
-Public Enum enumLANTAVIAInvoiceStatus
-    Invoice = 1
-    Journal = 2
-End Enum
-
 ''' <summary>The Numfield1 of a DEBTOR_TXN_RECORD_TYPE parameter row.</summary>
 Public Enum enumLANTAVIADebTransactionType
     Payment = 1
@@ -211,11 +155,6 @@ End Enum
 ''' <summary>The kind of a menu item, under the library's earlier name.</summary>
 Public Enum enumLANTAVIAMenuItemType
     DataWizard = 1
-End Enum
-
-''' <summary>The Numfield1 of a JOURNAL_STATUS row; 0 is DBStructure's eJournalStatus.Entered.</summary>
-Public Enum enumLANTAVIAJournalStatus
-    Outstanding = 0
 End Enum
 
 ''' <summary>Flag values and document types of the warehouse stock distribution.</summary>

@@ -1,8 +1,11 @@
 ' Stands in for SQL Server's reading of a T-SQL batch: splits the batch into statements, reads
-' IF ... [ELSE ...] for the command to choose a branch, and rewrites, in each statement, only what
+' IF ... [ELSE ...] and BEGIN ... END for the command to choose a branch, and rewrites, in each statement, only what
 ' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM or with a join, IDENTITY columns, date parts,
-' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
-' list, + joining text, UPDATE ... FROM that names its target again, with a join or only an alias). SQLite runs the result.
+' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, SYS.TABLES, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
+' list, + joining text, UPDATE ... FROM that names its target again, with a join, only an alias or an alias as its target,
+' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
+' CROSS / OUTER APPLY, FOR XML PATH(''), variables set inside a statement, the database's functions and EXEC of its
+' procedures (TSqlRoutines)). SQLite runs the result.
 
 Friend Enum TokenKind
     Space
@@ -41,6 +44,14 @@ Friend Enum StatementKind
     SetVariable
     Ignore
     IfElse
+    ''' <summary>EXEC of a procedure of the database (Routine, Arguments).</summary>
+    Exec
+    ''' <summary>SELECT @v = ...: runs for its assignments, giving no result set.</summary>
+    SelectVariables
+    ''' <summary>RETURN [expr]: ends the body (Sql gives the value, or is Nothing).</summary>
+    [Return]
+    ''' <summary>A statement whose RETURNING rows go into a table (Routine: INSERT INTO table [(columns)]).</summary>
+    OutputInto
 End Enum
 
 ''' <summary>One statement of a batch: SQL for SQLite, or a variable step the command does itself.</summary>
@@ -52,12 +63,15 @@ Friend Class TSqlStatement
     ''' <summary>For IF: the statements run when the condition (Sql, a SELECT giving 1 or 0) holds, and the others.</summary>
     Public ThenPart As New List(Of TSqlStatement)
     Public ElsePart As New List(Of TSqlStatement)
+    ''' <summary>For EXEC: the procedure's name and the arguments given.</summary>
+    Public Routine As String
+    Public Arguments As New List(Of TSqlArgument)
 End Class
 
 Friend Module TSqlBatch
 
     Private ReadOnly _StatementWords As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "EXEC", "EXECUTE",
-                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH"}
+                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH", "RETURN", "RAISERROR"}
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
     Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
     Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
@@ -65,10 +79,47 @@ Friend Module TSqlBatch
     Private ReadOnly _SystemVariables As String() = {"IDENTITY", "ROWCOUNT", "ERROR", "TRANCOUNT", "VERSION", "SERVERNAME", "SPID",
                                                      "FETCH_STATUS", "DATEFIRST", "LANGUAGE", "LANGID", "NESTLEVEL", "PROCID", "DBTS"}
 
-    ''' <summary>Reads a T-SQL batch into the statements to run, each rewritten for SQLite.</summary>
-    Public Function Parse(sBatch As String) As List(Of TSqlStatement)
+    ''' <summary>
+    ''' Reads a T-SQL batch into the statements to run, each rewritten for SQLite. A batch that creates a
+    ''' function or procedure keeps its text (TSqlRoutines); fnDefinition, where given, finds a routine's
+    ''' definition by name, so that the table functions the batch names are read into it.
+    ''' </summary>
+    Public Function Parse(sBatch As String, Optional fnDefinition As Func(Of String, String) = Nothing) As List(Of TSqlStatement)
+        Return Parse(Tokenize(sBatch), fnDefinition)
+    End Function
+
+    Public Function Parse(lstTokens As List(Of Token), fnDefinition As Func(Of String, String)) As List(Of TSqlStatement)
+        Dim lstDefine = TSqlRoutines.DefinitionStatements(lstTokens)
+        If lstDefine IsNot Nothing Then Return lstDefine
+        If fnDefinition IsNot Nothing Then lstTokens = TSqlRoutines.ExpandTableFunctions(lstTokens, fnDefinition)
+        lstTokens = NameTableVariables(lstTokens)
         Dim i As Integer = 0
-        Return ParseBlock(Tokenize(sBatch), i, False)
+        Return ParseBlock(lstTokens, i, False)
+    End Function
+
+    ''' <summary>
+    ''' DECLARE @t [AS] TABLE (...): a table variable is SQLite's temporary table [@t], which its DECLARE
+    ''' creates anew; every @t of the batch names it.
+    ''' </summary>
+    Private Function NameTableVariables(lstIn As List(Of Token)) As List(Of Token)
+        Dim lstNames As New List(Of String)
+        For j As Integer = 0 To lstIn.Count - 1
+            If Not lstIn(j).IsWord("DECLARE") Then Continue For
+            Dim iVar = NextSignificant(lstIn, j)
+            Dim iType = If(iVar >= 0, NextSignificant(lstIn, iVar), -1)
+            If iType >= 0 AndAlso lstIn(iType).IsWord("AS") Then iType = NextSignificant(lstIn, iType)
+            If iType >= 0 AndAlso lstIn(iType).IsWord("TABLE") AndAlso lstIn(iVar).Text.StartsWith("@") Then lstNames.Add(lstIn(iVar).Text)
+        Next
+        If lstNames.Count = 0 Then Return lstIn
+        Dim lst As New List(Of Token)
+        For Each tok In lstIn
+            If tok.Kind = TokenKind.Word AndAlso lstNames.Exists(Function(v) String.Equals(v, tok.Text, StringComparison.OrdinalIgnoreCase)) Then
+                lst.Add(New Token(TokenKind.Name, "[" & lstNames.Find(Function(v) String.Equals(v, tok.Text, StringComparison.OrdinalIgnoreCase)) & "]"))
+            Else
+                lst.Add(tok)
+            End If
+        Next
+        Return lst
     End Function
 
     ''' <summary>
@@ -91,6 +142,14 @@ Friend Module TSqlBatch
                 If bInBlock AndAlso tok.IsWord("END") Then
                     i += 1
                     Exit While
+                End If
+                ' BEGIN ... END on its own groups statements only.
+                Dim iAfter = NextSignificant(lst, i)
+                If tok.IsWord("BEGIN") AndAlso (iAfter < 0 OrElse Not lst(iAfter).IsWord("TRAN", "TRANSACTION", "TRY", "CATCH", "DISTRIBUTED")) Then
+                    AddStatements(lstResult, lstPlain)
+                    i += 1
+                    lstResult.AddRange(ParseBlock(lst, i, True))
+                    Continue While
                 End If
             End If
             If tok.IsSymbol("(") Then iDepth += 1
@@ -217,7 +276,10 @@ Friend Module TSqlBatch
                     End If
                     i += 1
                 End While
-                lst.Add(New Token(TokenKind.Name, sSql.Substring(iStart, i - iStart)))
+                Dim sName As String = sSql.Substring(iStart, i - iStart)
+                ' [Col ]: SQL Server leaves out the trailing spaces of a name.
+                If c = "["c AndAlso sName.EndsWith(" ]") Then sName = sName.Substring(0, sName.Length - 1).TrimEnd() & "]"
+                lst.Add(New Token(TokenKind.Name, sName))
             ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "@"c OrElse c = "#"c Then
                 While i < n AndAlso (Char.IsLetterOrDigit(sSql(i)) OrElse "_@#$".IndexOf(sSql(i)) >= 0) : i += 1 : End While
                 Dim sWord As String = sSql.Substring(iStart, i - iStart)
@@ -225,11 +287,22 @@ Friend Module TSqlBatch
                 If sWord.StartsWith("@@") AndAlso Array.IndexOf(_SystemVariables, sWord.Substring(2).ToUpperInvariant()) < 0 Then sWord = "@__" & sWord.Substring(2)
                 lst.Add(New Token(TokenKind.Word, sWord))
             ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < n AndAlso Char.IsDigit(sSql(i + 1))) Then
-                While i < n AndAlso (Char.IsLetterOrDigit(sSql(i)) OrElse sSql(i) = "."c OrElse
-                                     ((sSql(i) = "-"c OrElse sSql(i) = "+"c) AndAlso (sSql(i - 1) = "e"c OrElse sSql(i - 1) = "E"c) AndAlso Not sSql.Substring(iStart, 2).ToLower.StartsWith("0x")))
-                    i += 1
-                End While
+                ' A number ends where its digits do, as SQL Server reads it: 1ORDER BY is 1 and ORDER BY.
+                If c = "0"c AndAlso i + 1 < n AndAlso (sSql(i + 1) = "x"c OrElse sSql(i + 1) = "X"c) Then
+                    i += 2
+                    While i < n AndAlso Uri.IsHexDigit(sSql(i)) : i += 1 : End While
+                Else
+                    While i < n AndAlso (Char.IsDigit(sSql(i)) OrElse sSql(i) = "."c) : i += 1 : End While
+                    ' An exponent: e or E, a sign maybe, and digits.
+                    Dim iSign As Integer = i + 1
+                    If iSign < n AndAlso (sSql(iSign) = "+"c OrElse sSql(iSign) = "-"c) Then iSign += 1
+                    If i < n AndAlso (sSql(i) = "e"c OrElse sSql(i) = "E"c) AndAlso iSign < n AndAlso Char.IsDigit(sSql(iSign)) Then
+                        i = iSign
+                        While i < n AndAlso Char.IsDigit(sSql(i)) : i += 1 : End While
+                    End If
+                End If
                 lst.Add(New Token(TokenKind.Number, sSql.Substring(iStart, i - iStart)))
+                If i < n AndAlso (Char.IsLetter(sSql(i)) OrElse sSql(i) = "_"c) Then lst.Add(New Token(TokenKind.Space, " "))
             Else
                 Dim s2 As String = If(i + 1 < n, sSql.Substring(i, 2), "")
                 If s2 = "<=" OrElse s2 = ">=" OrElse s2 = "<>" OrElse s2 = "!=" OrElse s2 = "||" Then
@@ -276,7 +349,7 @@ Friend Module TSqlBatch
                         If sFirst = "UPDATE" AndAlso Not bSeenSet Then bNew = False
                     Case "UPDATE", "DELETE", "INSERT"
                         If sFirst = "WITH" AndAlso Not bSeenSelect Then bNew = False
-                        If tokPrev IsNot Nothing AndAlso tokPrev.IsWord("ON") Then bNew = False
+                        If tokPrev IsNot Nothing AndAlso tokPrev.IsWord("ON") AndAlso sFirst <> "SET" Then bNew = False
                     Case "EXEC", "EXECUTE"
                         If sFirst = "INSERT" Then bNew = False
                     Case "WITH"
@@ -313,14 +386,14 @@ Friend Module TSqlBatch
         Return iAfter >= 0 AndAlso (lstTokens(iAfter).IsWord("AS") OrElse lstTokens(iAfter).IsSymbol("("))
     End Function
 
-    Private Function NextSignificant(lst As List(Of Token), i As Integer) As Integer
+    Friend Function NextSignificant(lst As List(Of Token), i As Integer) As Integer
         For j As Integer = i + 1 To lst.Count - 1
             If lst(j).Kind <> TokenKind.Space Then Return j
         Next
         Return -1
     End Function
 
-    Private Function PrevSignificant(lst As List(Of Token), i As Integer) As Integer
+    Friend Function PrevSignificant(lst As List(Of Token), i As Integer) As Integer
         For j As Integer = i - 1 To 0 Step -1
             If lst(j).Kind <> TokenKind.Space Then Return j
         Next
@@ -328,7 +401,7 @@ Friend Module TSqlBatch
     End Function
 
     ''' <summary>Index of the ")" that closes the "(" at iOpen.</summary>
-    Private Function MatchingParen(lst As List(Of Token), iOpen As Integer) As Integer
+    Friend Function MatchingParen(lst As List(Of Token), iOpen As Integer) As Integer
         Dim iDepth As Integer = 0
         For j As Integer = iOpen To lst.Count - 1
             If lst(j).IsSymbol("(") Then iDepth += 1
@@ -340,7 +413,7 @@ Friend Module TSqlBatch
         Return lst.Count - 1
     End Function
 
-    Private Function Join(lst As List(Of Token), iFrom As Integer, iTo As Integer) As String
+    Friend Function Join(lst As List(Of Token), iFrom As Integer, iTo As Integer) As String
         Dim sb As New Text.StringBuilder
         For j As Integer = iFrom To iTo
             sb.Append(lst(j).Text)
@@ -354,6 +427,16 @@ Friend Module TSqlBatch
         Dim tokFirst = lstTokens(iFirst)
 
         If tokFirst.IsWord("DECLARE") Then
+            Dim iTable = NextSignificant(lstTokens, iFirst)
+            If lstTokens(iTable).Kind = TokenKind.Name AndAlso lstTokens(iTable).Text.StartsWith("[@") Then
+                ' A table variable (NameTableVariables): its temporary table, made anew.
+                Dim iColumns = lstTokens.FindIndex(iTable, Function(t) t.IsSymbol("("))
+                st.Kind = StatementKind.IfElse
+                st.Sql = "SELECT 1"
+                st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = "DROP TABLE IF EXISTS temp." & lstTokens(iTable).Text})
+                st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = Rewrite(Tokenize("CREATE TABLE temp." & lstTokens(iTable).Text & " " & Join(lstTokens, iColumns, lstTokens.Count - 1)))})
+                Return st
+            End If
             st.Kind = StatementKind.DeclareVariables
             ' DECLARE @a type [= value] [, @b type [= value]] ...
             For Each lstPart In SplitTopLevel(lstTokens, iFirst + 1, lstTokens.Count - 1)
@@ -381,6 +464,28 @@ Friend Module TSqlBatch
             End If
         End If
 
+        If tokFirst.IsWord("EXEC", "EXECUTE") Then Return TSqlRoutines.ExecStatement(lstTokens, iFirst)
+
+        If tokFirst.IsWord("DROP") Then
+            Dim stDrop = TSqlRoutines.DropStatement(lstTokens, iFirst)
+            If stDrop IsNot Nothing Then Return stDrop
+        End If
+
+        If tokFirst.IsWord("RETURN") Then
+            st.Kind = StatementKind.Return
+            If NextSignificant(lstTokens, iFirst) >= 0 Then st.Sql = "SELECT " & Rewrite(lstTokens.GetRange(iFirst + 1, lstTokens.Count - iFirst - 1))
+            Return st
+        End If
+
+        If tokFirst.IsWord("SELECT") Then
+            Dim iItem = FirstSelectItem(lstTokens, iFirst)
+            If iItem >= 0 AndAlso lstTokens(iItem).Text.StartsWith("@") AndAlso NextSignificant(lstTokens, iItem) >= 0 AndAlso lstTokens(NextSignificant(lstTokens, iItem)).IsSymbol("=") Then
+                st.Kind = StatementKind.SelectVariables
+                st.Sql = Rewrite(lstTokens)
+                Return st
+            End If
+        End If
+
         If tokFirst.IsWord("RAISERROR") Then
             ' RAISERROR (message, severity, state, ...): SQLite's RAISERROR function fails the statement
             ' above severity 10 and gives NULL otherwise; nothing is run after it here.
@@ -402,9 +507,113 @@ Friend Module TSqlBatch
             Return st
         End If
 
+        If tokFirst.IsWord("INSERT", "UPDATE", "DELETE") Then
+            Dim stOutput = OutputStatement(lstTokens)
+            If stOutput IsNot Nothing Then Return stOutput
+        End If
+
         st.Kind = StatementKind.Sql
         st.Sql = Rewrite(lstTokens)
         Return st
+    End Function
+
+    ''' <summary>
+    ''' INSERT / UPDATE / DELETE ... OUTPUT INSERTED.a, ... [INTO @t [(cols)]] ...: SQLite's RETURNING a, ...
+    ''' gives the rows; with INTO, the command writes them into the table (Kind OutputInto), else they are
+    ''' the statement's result. (DELETED.x gives the value after an UPDATE, not before.)
+    ''' </summary>
+    Private Function OutputStatement(lstIn As List(Of Token)) As TSqlStatement
+        Dim iOutput As Integer = -1, iDepth As Integer = 0
+        For j As Integer = 0 To lstIn.Count - 1
+            If lstIn(j).IsSymbol("(") Then iDepth += 1
+            If lstIn(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lstIn(j).IsWord("OUTPUT") Then iOutput = j : Exit For
+        Next
+        If iOutput < 0 Then Return Nothing
+        ' The clause runs to INTO target [(columns)], or to the next part of the statement.
+        Dim iEnd As Integer = lstIn.Count - 1, iInto As Integer = -1
+        iDepth = 0
+        For j As Integer = iOutput + 1 To lstIn.Count - 1
+            If lstIn(j).IsSymbol("(") Then iDepth += 1
+            If lstIn(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lstIn(j).IsWord("INTO") Then iInto = j : Exit For
+            If iDepth = 0 AndAlso lstIn(j).IsWord("SELECT", "VALUES", "FROM", "WHERE", "DEFAULT") Then iEnd = j - 1 : Exit For
+        Next
+        Dim lstReturning = lstIn.GetRange(iOutput + 1, If(iInto >= 0, iInto, iEnd + 1) - iOutput - 1)
+        For j As Integer = lstReturning.Count - 2 To 0 Step -1
+            If lstReturning(j).IsWord("INSERTED", "DELETED") AndAlso lstReturning(j + 1).IsSymbol(".") Then lstReturning.RemoveRange(j, 2)
+        Next
+        Dim st As New TSqlStatement With {.Kind = StatementKind.Sql}
+        If iInto >= 0 Then
+            Dim iTarget = NextSignificant(lstIn, iInto)
+            iEnd = iTarget
+            Dim iColumns = NextSignificant(lstIn, iTarget)
+            If iColumns >= 0 AndAlso lstIn(iColumns).IsSymbol("(") Then iEnd = MatchingParen(lstIn, iColumns)
+            st.Kind = StatementKind.OutputInto
+            st.Routine = "INSERT INTO " & Join(lstIn, iTarget, iEnd)
+        End If
+        Dim lst As New List(Of Token)(lstIn)
+        lst.RemoveRange(iOutput, iEnd - iOutput + 1)
+        st.Sql = Rewrite(lst) & " RETURNING " & Rewrite(lstReturning)
+        Return st
+    End Function
+
+    ''' <summary>
+    ''' UPDATE a SET [a.]c = x, ... FROM T [AS] a ... [WHERE ...]: the target is the alias of a table of the FROM,
+    ''' which SQLite's UPDATE can't name. So the new values are worked out for each row of T over the whole
+    ''' FROM, and set by rowid: UPDATE T SET c = __u.c1 FROM (SELECT a.rowid AS __rowid, x AS c1, ... FROM T [AS] a
+    ''' ... [WHERE ...]) AS __u WHERE T.rowid = __u.__rowid. True where it rewrote the statement.
+    ''' </summary>
+    Private Function RewriteUpdateOfAlias(lst As List(Of Token), iUpdate As Integer) As Boolean
+        Dim iTarget = NextSignificant(lst, iUpdate)
+        Dim iSet = NextSignificant(lst, iTarget)
+        If iTarget < 0 OrElse iSet < 0 OrElse Not lst(iSet).IsWord("SET") Then Return False
+        Dim sTarget As String = TSqlRoutines.PlainName(lst(iTarget).Text)
+        Dim iFrom As Integer = -1, iDepth As Integer = 0
+        For j As Integer = iSet + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j : Exit For
+        Next
+        If iFrom < 0 Then Return False
+        ' The table that the alias names, at the FROM's own depth.
+        Dim sTable As String = Nothing
+        iDepth = 0
+        For j As Integer = iFrom + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth <> 0 OrElse Not String.Equals(TSqlRoutines.PlainName(lst(j).Text), sTarget, StringComparison.OrdinalIgnoreCase) Then Continue For
+            If lst(j).Kind <> TokenKind.Word AndAlso lst(j).Kind <> TokenKind.Name Then Continue For
+            Dim iTable = PrevSignificant(lst, j)
+            If lst(iTable).IsWord("AS") Then iTable = PrevSignificant(lst, iTable)
+            If (lst(iTable).Kind = TokenKind.Name OrElse lst(iTable).Kind = TokenKind.Word) AndAlso Not lst(iTable).IsWord(_NotTerms) AndAlso Not lst(iTable).IsWord("FROM") Then
+                sTable = lst(iTable).Text
+                Exit For
+            End If
+        Next
+        If sTable Is Nothing Then Return False
+
+        Dim lstNew As New List(Of Token)
+        Dim lstValues As New List(Of Token)
+        Dim k As Integer = 0
+        For Each lstItem In SplitTopLevel(lst, iSet + 1, iFrom - 1)
+            Dim iEquals = lstItem.FindIndex(Function(t) t.IsSymbol("="))
+            Dim iColumn = PrevSignificant(lstItem, iEquals)
+            lstNew.AddRange(Tokenize(If(k = 0, "", ", ") & lstItem(iColumn).Text & " = __u.[__value" & k & "]"))
+            lstValues.AddRange(Tokenize(", "))
+            lstValues.AddRange(lstItem.GetRange(iEquals + 1, lstItem.Count - iEquals - 1))
+            lstValues.AddRange(Tokenize(" AS [__value" & k & "] "))
+            k += 1
+        Next
+        lstNew.InsertRange(0, Tokenize(" SET "))
+        lstNew.AddRange(Tokenize(" FROM (SELECT " & lst(iTarget).Text & ".rowid AS __rowid"))
+        lstNew.AddRange(lstValues)
+        lstNew.AddRange(lst.GetRange(iFrom, lst.Count - iFrom))
+        lstNew.AddRange(Tokenize(") AS __u WHERE " & sTable & ".rowid = __u.__rowid"))
+        lst.RemoveRange(iTarget, lst.Count - iTarget)
+        lst.Add(New Token(TokenKind.Name, sTable))
+        lst.AddRange(lstNew)
+        Return True
     End Function
 
     ''' <summary>
@@ -412,6 +621,7 @@ Friend Module TSqlBatch
     ''' may not name the target again, so T and its join words leave the FROM (which keeps X) and c joins the WHERE.
     ''' </summary>
     Private Sub RewriteUpdateFrom(lst As List(Of Token), iUpdate As Integer)
+        If RewriteUpdateOfAlias(lst, iUpdate) Then Exit Sub
         Dim iTarget = NextSignificant(lst, iUpdate)
         If iTarget < 0 Then Exit Sub
         Dim sTarget As String = lst(iTarget).Text.Trim("["c, "]"c, """"c)
@@ -535,7 +745,7 @@ Friend Module TSqlBatch
         lst.AddRange(Tokenize("DELETE FROM " & sTable & " WHERE rowid IN (SELECT " & sTarget & ".rowid FROM " & sRest & ")"))
     End Sub
 
-    Private Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
+    Friend Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
         Dim lstResult As New List(Of List(Of Token))
         Dim lstPart As New List(Of Token)
         Dim iDepth As Integer = 0
@@ -563,6 +773,9 @@ Friend Module TSqlBatch
             bCreateTable = iSecond >= 0 AndAlso lst(iSecond).IsWord("TABLE")
         End If
 
+        If iFirst >= 0 Then RewriteAssignments(lst, iFirst)
+        RewriteApply(lst)
+        RewriteForXmlPath(lst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("UPDATE") Then RewriteUpdateFrom(lst, iFirst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("DELETE") Then RewriteDeleteFrom(lst, iFirst)
 
@@ -590,13 +803,25 @@ Friend Module TSqlBatch
                 ' LIKE 'SO[0-9]%': SQLite's LIKE knows no [ ] classes; the same test as a regular expression.
                 lst(i) = New Token(TokenKind.Word, "REGEXP")
                 lst(iNext) = New Token(TokenKind.Text, "'" & TSqlLikePattern.ToRegex(lst(iNext).Text.Substring(1, lst(iNext).Text.Length - 2).Replace("''", "'")).Replace("'", "''") & "'")
-            ElseIf tok.IsWord("dbo") AndAlso i + 1 < lst.Count AndAlso lst(i + 1).IsSymbol(".") Then
-                ' dbo.[Param]: SQLite would take dbo for an attached database; the table is the main one's.
-                lst.RemoveRange(i, 2)
+            ElseIf (tok.IsWord("dbo") OrElse (tok.Kind = TokenKind.Name AndAlso TSqlRoutines.PlainName(tok.Text).Equals("dbo", StringComparison.OrdinalIgnoreCase))) AndAlso
+                   iNext >= 0 AndAlso lst(iNext).IsSymbol(".") Then
+                Dim iName = NextSignificant(lst, iNext)
+                Dim iParen = If(iName >= 0, NextSignificant(lst, iName), -1)
+                If iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then
+                    ' dbo.F(args): a scalar function of the database, which the SQLite function TSQL_CALL runs.
+                    Dim lstCall As New List(Of Token) From {New Token(TokenKind.Word, "TSQL_CALL"), New Token(TokenKind.Symbol, "("),
+                                                            New Token(TokenKind.Text, "'" & TSqlRoutines.PlainName(lst(iName).Text).Replace("'", "''") & "'")}
+                    If Not lst(NextSignificant(lst, iParen)).IsSymbol(")") Then lstCall.Add(New Token(TokenKind.Symbol, ","))
+                    lst.RemoveRange(i, iParen - i + 1)
+                    lst.InsertRange(i, lstCall)
+                Else
+                    ' dbo.[Param]: SQLite would take dbo for an attached database; the table is the main one's.
+                    lst.RemoveRange(i, iNext - i + 1)
+                End If
                 Continue While
             ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "IFNULL")
-            ElseIf tok.IsWord("DATEADD", "DATEDIFF") AndAlso bCall Then
+            ElseIf tok.IsWord("DATEADD", "DATEDIFF", "DATEPART") AndAlso bCall Then
                 ' The date part is a bare word in T-SQL; the SQLite function takes it as text.
                 Dim iPart = NextSignificant(lst, iNext)
                 If iPart >= 0 AndAlso lst(iPart).Kind = TokenKind.Word Then lst(iPart) = New Token(TokenKind.Text, "'" & lst(iPart).Text & "'")
@@ -658,6 +883,12 @@ Friend Module TSqlBatch
                 lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
                 lst.Insert(i, New Token(TokenKind.Word, "(SELECT c.name AS name, m.rowid AS object_id FROM sqlite_master AS m " &
                                                         "JOIN pragma_table_info(m.name) AS c WHERE m.type IN ('table', 'view'))"))
+            ElseIf tok.IsWord("SYS") AndAlso iNext >= 0 AndAlso lst(iNext).IsSymbol(".") AndAlso
+                   NextSignificant(lst, iNext) >= 0 AndAlso lst(NextSignificant(lst, iNext)).IsWord("TABLES") Then
+                ' SYS.TABLES: each table of the database (not SQLite's own, nor the stand-in's StandIn_Routines).
+                lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
+                lst.Insert(i, New Token(TokenKind.Word, "(SELECT m.name AS name, m.rowid AS object_id FROM sqlite_master AS m WHERE m.type = 'table' " &
+                                                        "AND m.name NOT LIKE 'sqlite!_%' ESCAPE '!' AND m.name <> '" & TSqlRoutines.RoutineTable & "')"))
             ElseIf tok.IsWord("COL_LENGTH") AndAlso bCall Then
                 ' COL_LENGTH('T', 'C'): NULL when T has no column C; SQLite keeps no byte length, so a
                 ' column that exists gives 1.
@@ -688,6 +919,253 @@ Friend Module TSqlBatch
         RewriteConcatenation(lst)
         Return Join(lst, 0, lst.Count - 1)
     End Function
+
+    ''' <summary>The first item of the SELECT list that starts at iSelect, after DISTINCT and TOP n.</summary>
+    Friend Function FirstSelectItem(lst As List(Of Token), iSelect As Integer) As Integer
+        Dim iItem = NextSignificant(lst, iSelect)
+        If iItem >= 0 AndAlso lst(iItem).IsWord("DISTINCT", "ALL") Then iItem = NextSignificant(lst, iItem)
+        If iItem >= 0 AndAlso lst(iItem).IsWord("TOP") Then
+            iItem = NextSignificant(lst, iItem)
+            If iItem >= 0 AndAlso lst(iItem).IsSymbol("(") Then iItem = MatchingParen(lst, iItem)
+            iItem = NextSignificant(lst, iItem)
+        End If
+        Return iItem
+    End Function
+
+    ''' <summary>
+    ''' (SELECT expr FROM ... FOR XML PATH('')): SQL Server joins the rows' text into one (NULL for no rows);
+    ''' SQLite's group_concat does: (SELECT group_concat(__xml, '') FROM (SELECT expr AS __xml FROM ...)).
+    ''' </summary>
+    Private Sub RewriteForXmlPath(lst As List(Of Token))
+        While True
+            Dim iFor = lst.FindIndex(Function(t) t.IsWord("FOR"))
+            While iFor >= 0
+                Dim iXml = NextSignificant(lst, iFor)
+                If iXml >= 0 AndAlso lst(iXml).IsWord("XML") Then Exit While
+                iFor = lst.FindIndex(iFor + 1, Function(t) t.IsWord("FOR"))
+            End While
+            If iFor < 0 Then Exit Sub
+            Dim iOpen = lst.FindIndex(iFor, Function(t) t.IsSymbol("("))
+            Dim iClose = MatchingParen(lst, iOpen)
+            ' The SELECT it ends, and that SELECT's FROM, at the same depth.
+            Dim iSelect As Integer = -1, iFrom As Integer = -1, iDepth As Integer = 0
+            For j As Integer = iFor - 1 To 0 Step -1
+                If lst(j).IsSymbol(")") Then iDepth += 1
+                If lst(j).IsSymbol("(") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j
+                If iDepth = 0 AndAlso lst(j).IsWord("SELECT") Then iSelect = j : Exit For
+            Next
+            If iSelect < 0 OrElse iFrom < 0 Then Throw New NotSupportedException("FOR XML PATH needs SELECT ... FROM.")
+            Dim lstNew As New List(Of Token)
+            lstNew.AddRange(Tokenize("SELECT group_concat(__xml, '') FROM (SELECT "))
+            lstNew.AddRange(lst.GetRange(iSelect + 1, iFrom - iSelect - 1))
+            lstNew.AddRange(Tokenize(" AS __xml "))
+            lstNew.AddRange(lst.GetRange(iFrom, iFor - iFrom))
+            lstNew.AddRange(Tokenize(") "))
+            lst.RemoveRange(iSelect, iClose - iSelect + 1)
+            lst.InsertRange(iSelect, lstNew)
+        End While
+    End Sub
+
+    ''' <summary>
+    ''' X CROSS APPLY src [AS] a, X OUTER APPLY src [AS] a: SQLite has no lateral join, but its json_each
+    ''' takes arguments from the rows before it. So src's rows, for each row of X, are made a JSON array:
+    ''' a table function [dbo.]F(args) by TSQL_TABLE('F', args), a (SELECT ...) by json_group_array over it;
+    ''' the APPLY becomes [LEFT] JOIN json_each(rows) AS a [ON 1], and each a.col json_extract(a.value, '$."col"').
+    ''' A column of src must be named with its alias (a.col), as the given SQL does.
+    ''' </summary>
+    Private Sub RewriteApply(lst As List(Of Token))
+        While True
+            Dim iApply = lst.FindIndex(Function(t) t.IsWord("APPLY"))
+            If iApply < 0 Then Exit Sub
+            Dim iKind = PrevSignificant(lst, iApply)
+            Dim bOuter As Boolean = lst(iKind).IsWord("OUTER")
+            Dim iSource = NextSignificant(lst, iApply)
+            Dim iSourceEnd As Integer
+            Dim sName As String = Nothing
+            Dim lstRows As New List(Of Token)
+            If lst(iSource).IsSymbol("(") Then
+                iSourceEnd = MatchingParen(lst, iSource)
+                Dim lstSelect = lst.GetRange(iSource + 1, iSourceEnd - iSource - 1)
+                Dim lstPairs As New List(Of String)
+                For Each sColumn In SelectColumnNames(lstSelect)
+                    lstPairs.Add("'" & sColumn.Replace("'", "''") & "', [" & sColumn & "]")
+                Next
+                lstRows.AddRange(Tokenize("(SELECT json_group_array(json_object(" & String.Join(", ", lstPairs) & ")) FROM ("))
+                lstRows.AddRange(lstSelect)
+                lstRows.AddRange(Tokenize("))"))
+            Else
+                Dim iName = iSource
+                sName = TSqlRoutines.ReadName(lst, iName)
+                Dim iOpen = NextSignificant(lst, iName)
+                iSourceEnd = MatchingParen(lst, iOpen)
+                lstRows.AddRange(Tokenize("TSQL_TABLE('" & sName.Replace("'", "''") & "'" & If(lst(NextSignificant(lst, iOpen)).IsSymbol(")"), "", ", ")))
+                lstRows.AddRange(lst.GetRange(iOpen + 1, iSourceEnd - iOpen))
+            End If
+            Dim iAlias = NextSignificant(lst, iSourceEnd)
+            If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = NextSignificant(lst, iAlias)
+            Dim sAlias As String
+            If iAlias >= 0 AndAlso (lst(iAlias).Kind = TokenKind.Name OrElse (lst(iAlias).Kind = TokenKind.Word AndAlso Not lst(iAlias).IsWord(_NotTerms))) Then
+                sAlias = lst(iAlias).Text
+            Else
+                ' No alias: the function's name names the rows.
+                If sName Is Nothing Then Throw New NotSupportedException("APPLY (SELECT ...) needs an alias.")
+                sAlias = "[" & sName & "]"
+                iAlias = iSourceEnd
+            End If
+            Dim lstBefore = lst.GetRange(0, iKind)
+            Dim lstAfter = lst.GetRange(iAlias + 1, lst.Count - iAlias - 1)
+            RewriteApplyColumns(lstBefore, sAlias)
+            RewriteApplyColumns(lstAfter, sAlias)
+            lst.Clear()
+            lst.AddRange(lstBefore)
+            lst.AddRange(Tokenize(If(bOuter, " LEFT JOIN ", " JOIN ") & "json_each("))
+            lst.AddRange(lstRows)
+            lst.AddRange(Tokenize(") AS " & sAlias & If(bOuter, " ON 1 ", " ")))
+            lst.AddRange(lstAfter)
+        End While
+    End Sub
+
+    ''' <summary>Each a.col of the APPLY's alias becomes json_extract(a.value, '$."col"'), named col where it is a whole item of a SELECT list.</summary>
+    Private Sub RewriteApplyColumns(lst As List(Of Token), sAlias As String)
+        Dim sPlainAlias As String = TSqlRoutines.PlainName(sAlias)
+        For j As Integer = lst.Count - 3 To 0 Step -1
+            If (lst(j).Kind <> TokenKind.Word AndAlso lst(j).Kind <> TokenKind.Name) OrElse Not String.Equals(TSqlRoutines.PlainName(lst(j).Text), sPlainAlias, StringComparison.OrdinalIgnoreCase) Then Continue For
+            If Not lst(j + 1).IsSymbol(".") OrElse (lst(j + 2).Kind <> TokenKind.Word AndAlso lst(j + 2).Kind <> TokenKind.Name) Then Continue For
+            If j > 0 AndAlso lst(j - 1).IsSymbol(".") Then Continue For
+            Dim sColumn As String = TSqlRoutines.PlainName(lst(j + 2).Text)
+            Dim sValue As String = "json_extract(" & sAlias & ".value, '$.""" & sColumn.Replace("'", "''") & """')"
+            If IsSelectItem(lst, j, j + 2) Then sValue &= " AS [" & sColumn & "]"
+            lst.RemoveRange(j, 3)
+            lst.InsertRange(j, Tokenize(sValue))
+        Next
+    End Sub
+
+    ''' <summary>True where tokens iStart..iEnd are one whole item of a SELECT list (no alias of their own).</summary>
+    Private Function IsSelectItem(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        Dim iPrev = PrevSignificant(lst, iStart)
+        Dim iNext = NextSignificant(lst, iEnd)
+        If iPrev < 0 OrElse Not (lst(iPrev).IsWord("SELECT", "DISTINCT") OrElse lst(iPrev).IsSymbol(",") OrElse lst(iPrev).Kind = TokenKind.Number) Then Return False
+        If iNext >= 0 AndAlso Not (lst(iNext).IsSymbol(",") OrElse lst(iNext).IsSymbol(")") OrElse lst(iNext).IsWord(_SelectListEnds)) Then Return False
+        Dim iDepth As Integer = 0
+        For j As Integer = iStart - 1 To 0 Step -1
+            If lst(j).IsSymbol(")") Then iDepth += 1
+            If lst(j).IsSymbol("(") Then
+                If iDepth = 0 Then Return False
+                iDepth -= 1
+            End If
+            If iDepth = 0 AndAlso lst(j).IsWord("SELECT") Then Return True
+            If iDepth = 0 AndAlso lst(j).IsWord("FROM", "WHERE", "BY", "HAVING", "ON", "SET", "VALUES", "JOIN") Then Return False
+        Next
+        Return False
+    End Function
+
+    ''' <summary>The names of the columns of a SELECT (tokens from the SELECT): each item's alias, or its column's name.</summary>
+    Private Function SelectColumnNames(lst As List(Of Token)) As List(Of String)
+        Dim lstNames As New List(Of String)
+        Dim iItem = FirstSelectItem(lst, NextSignificant(lst, -1))
+        While iItem >= 0
+            Dim iEnd As Integer = lst.Count
+            Dim bMore As Boolean = False
+            Dim iDepth As Integer = 0
+            For j As Integer = iItem To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord(_SelectListEnds) Then iEnd = j : Exit For
+                If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iEnd = j : bMore = True : Exit For
+            Next
+            Dim iEquals = NextSignificant(lst, iItem)
+            Dim iLast = PrevSignificant(lst, iEnd)
+            If (lst(iItem).Kind = TokenKind.Name OrElse lst(iItem).Kind = TokenKind.Word) AndAlso iEquals >= 0 AndAlso iEquals < iEnd AndAlso lst(iEquals).IsSymbol("=") Then
+                lstNames.Add(TSqlRoutines.PlainName(lst(iItem).Text))
+            ElseIf lst(iLast).Kind = TokenKind.Name OrElse (lst(iLast).Kind = TokenKind.Word AndAlso Not lst(iLast).IsWord("END")) Then
+                lstNames.Add(TSqlRoutines.PlainName(lst(iLast).Text))
+            ElseIf lst(iLast).Kind = TokenKind.Text AndAlso lst(PrevSignificant(lst, iLast)).IsWord("AS") Then
+                lstNames.Add(lst(iLast).Text.Trim("'"c))
+            Else
+                Throw New NotSupportedException("No column name was specified for column " & (lstNames.Count + 1) & " of the APPLY.")
+            End If
+            If Not bMore Then Exit While
+            iItem = NextSignificant(lst, iEnd)
+        End While
+        Return lstNames
+    End Function
+
+    Private ReadOnly _UpdateSetEnds As String() = {"FROM", "WHERE", "OUTPUT", "OPTION"}
+
+    ''' <summary>
+    ''' A variable set inside a statement, row by row: SELECT @a = x, @b = y FROM ... and, in an UPDATE,
+    ''' SET @v = col = x. Each assignment becomes TSQL_SETVAR('@a', x) (UPDATE: col = TSQL_SETVAR('@v', x)),
+    ''' and each other use of the variable in the statement TSQL_GETVAR('@a'): SQLite evaluates them for
+    ''' each row in turn, on the batch's variables.
+    ''' </summary>
+    Private Sub RewriteAssignments(lst As List(Of Token), iFirst As Integer)
+        Dim bUpdate As Boolean = lst(iFirst).IsWord("UPDATE")
+        Dim iItem As Integer
+        Dim asEnds As String()
+        If bUpdate Then
+            Dim iSet As Integer = -1, iDepth As Integer = 0
+            For j As Integer = iFirst To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord("SET") Then iSet = j : Exit For
+            Next
+            If iSet < 0 Then Exit Sub
+            iItem = NextSignificant(lst, iSet)
+            asEnds = _UpdateSetEnds
+        ElseIf lst(iFirst).IsWord("SELECT") Then
+            iItem = FirstSelectItem(lst, iFirst)
+            asEnds = _SelectListEnds
+        Else
+            Exit Sub
+        End If
+
+        Dim lstVariables As New List(Of String)
+        While iItem >= 0
+            Dim iEnd As Integer = lst.Count
+            Dim bMore As Boolean = False
+            Dim iDepth As Integer = 0
+            For j As Integer = iItem To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth < 0 OrElse (iDepth = 0 AndAlso lst(j).IsWord(asEnds)) Then iEnd = j : Exit For
+                If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iEnd = j : bMore = True : Exit For
+            Next
+            Dim iEquals = NextSignificant(lst, iItem)
+            If lst(iItem).Kind = TokenKind.Word AndAlso lst(iItem).Text.StartsWith("@") AndAlso iEquals >= 0 AndAlso iEquals < iEnd AndAlso lst(iEquals).IsSymbol("=") Then
+                Dim iValue = NextSignificant(lst, iEquals)
+                Dim lstNew As New List(Of Token)
+                If bUpdate Then
+                    ' @v = col = x: the column keeps its "col =".
+                    Dim iColumnEquals = NextSignificant(lst, iValue)
+                    If iColumnEquals < 0 OrElse iColumnEquals >= iEnd OrElse Not lst(iColumnEquals).IsSymbol("=") Then Throw New NotSupportedException("The stand-in sets a variable in an UPDATE only together with a column: SET @v = column = expression.")
+                    lstNew.AddRange(lst.GetRange(iValue, iColumnEquals - iValue + 1))
+                    iValue = NextSignificant(lst, iColumnEquals)
+                End If
+                lstNew.Add(New Token(TokenKind.Word, "TSQL_SETVAR"))
+                lstNew.Add(New Token(TokenKind.Symbol, "("))
+                lstNew.Add(New Token(TokenKind.Text, "'" & lst(iItem).Text & "'"))
+                lstNew.Add(New Token(TokenKind.Symbol, ","))
+                lstNew.AddRange(lst.GetRange(iValue, iEnd - iValue))
+                lstNew.Add(New Token(TokenKind.Symbol, ")"))
+                lstVariables.Add(lst(iItem).Text)
+                lst.RemoveRange(iItem, iEnd - iItem)
+                lst.InsertRange(iItem, lstNew)
+                iEnd = iItem + lstNew.Count
+            End If
+            If Not bMore Then Exit While
+            iItem = NextSignificant(lst, iEnd)
+        End While
+        If lstVariables.Count = 0 Then Exit Sub
+
+        For j As Integer = lst.Count - 1 To 0 Step -1
+            Dim tok = lst(j)
+            If tok.Kind = TokenKind.Word AndAlso lstVariables.Exists(Function(v) String.Equals(v, tok.Text, StringComparison.OrdinalIgnoreCase)) Then
+                lst.RemoveAt(j)
+                lst.InsertRange(j, {New Token(TokenKind.Word, "TSQL_GETVAR"), New Token(TokenKind.Symbol, "("), New Token(TokenKind.Text, "'" & tok.Text & "'"), New Token(TokenKind.Symbol, ")")})
+            End If
+        Next
+    End Sub
 
     Private ReadOnly _SelectListEnds As String() = {"FROM", "INTO", "WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION"}
 
@@ -738,7 +1216,8 @@ Friend Module TSqlBatch
     ''' <summary>
     ''' T-SQL joins text with +, SQLite with ||. A chain of terms joined by + alone is text for certain when
     ''' one term is a text literal that SQL Server can't read as a number or a date (else SQL Server fails):
-    ''' only such chains take ||. Any other +, numeric or unsure, stays.
+    ''' such chains take ||. Any other chain of + alone takes TSQL_ADD, which decides by the values; a + next
+    ''' to other arithmetic stays.
     ''' </summary>
     Private Sub RewriteConcatenation(lst As List(Of Token))
         Dim i As Integer = 0
@@ -782,6 +1261,24 @@ Friend Module TSqlBatch
                 For Each j In lstPlus
                     lst(j) = New Token(TokenKind.Symbol, "||")
                 Next
+            ElseIf bChain Then
+                ' Unsure (columns, variables, functions): TSQL_ADD joins text to text and adds numbers, as
+                ' SQL Server does by the values' types: a + b + c gives TSQL_ADD(TSQL_ADD(a, b), c).
+                Dim lstNew As New List(Of Token)
+                For Each j In lstPlus
+                    lstNew.Add(New Token(TokenKind.Word, "TSQL_ADD"))
+                    lstNew.Add(New Token(TokenKind.Symbol, "("))
+                Next
+                lstNew.AddRange(lst.GetRange(iLeft, lstPlus(0) - iLeft))
+                For k As Integer = 0 To lstPlus.Count - 1
+                    Dim iTermEnd As Integer = If(k = lstPlus.Count - 1, iLast, lstPlus(k + 1) - 1)
+                    lstNew.Add(New Token(TokenKind.Symbol, ","))
+                    lstNew.AddRange(lst.GetRange(lstPlus(k) + 1, iTermEnd - lstPlus(k)))
+                    lstNew.Add(New Token(TokenKind.Symbol, ")"))
+                Next
+                lst.RemoveRange(iLeft, iLast - iLeft + 1)
+                lst.InsertRange(iLeft, lstNew)
+                i = iLeft
             End If
             ' On from the next token, not past the chain: a term's parentheses may hold a chain of their own.
             i += 1
@@ -846,6 +1343,8 @@ Friend Module TSqlBatch
             If iStart < 0 Then Return -1
             ' A function's name before its parentheses.
             Dim iName = PrevSignificant(lst, iStart)
+            ' f() OVER (...): a window function, no plain term.
+            If iName >= 0 AndAlso lst(iName).IsWord("OVER") Then Return -1
             If iName < 0 OrElse lst(iName).Kind <> TokenKind.Word OrElse lst(iName).IsWord(_NotTerms) Then Return iStart
             iStart = iName
         ElseIf tok.Kind = TokenKind.Name OrElse (tok.Kind = TokenKind.Word AndAlso Not tok.IsWord(_NotTerms)) Then
