@@ -74,11 +74,11 @@ CREATE TABLE [ClientPreferences] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [GroupNameID] INT NOT NULL,
     [FieldName] NVARCHAR(100) NOT NULL,
-    [DefaultID] INT NULL,
+    [DefaultID] INT NOT NULL DEFAULT 0,
     [DefaultCode] NVARCHAR(100) NULL,
     [DefaultDesc] NVARCHAR(255) NULL,
-    [Hide] INT NULL,
-    [Mandatory] INT NULL,
+    [Hide] INT NOT NULL DEFAULT 0,
+    [Mandatory] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL
 )
 GO
@@ -11284,7 +11284,7 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4)
 GO
 -- Stored statements of purchase orders: an order's lines (the caller appends ORDER BY Order_By), its batches and its extra charges.
-INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product].[ShortDescription], '''') AS [ProductShortDesc], '''' AS [ManufactJobCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderBatches', 'SELECT [PurchaseOrderBatchDetail].* FROM [PurchaseOrderBatchDetail] WHERE [PurchaseOrderBatchDetail].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderBatchDetail].[PurchaseOrderLineID], [PurchaseOrderBatchDetail].[ID]', '', 'Purchase order batches')
 GO
@@ -12239,5 +12239,45 @@ GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_CRM_NOTES',
     'SELECT * FROM (SELECT N.[ID], N.[TxnNo], N.[TxnDate], N.[Contact], N.[Reference], N.[Detail], N.[FollowupDate], N.[NextDueDate], ISNULL(A.[Name], '''') AS [AssignedTo], ISNULL(M.[Name], '''') AS [Manager] FROM [CRM_Notes] N LEFT JOIN [User] A ON A.[ID] = N.[AssignedToUserID] LEFT JOIN [User] M ON M.[ID] = N.[ManagerID]) AS [CRM_Notes]',
     'CRM note mail merge')
+GO
+-- The grid of a purchase order's lab tests (clsPurchaseOrderLabTest), which its printout lays out. -- shared with orders
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('grdPurchaseOrder_LabTest',
+    'SELECT T.[ID], T.[PurchaseOrderLineID], T.[TestID], ISNULL(P.[Code], '''') AS [TestCode], ISNULL(P.[ShortDescription], '''') AS [TestDesc], T.[QtyOrdered], T.[QtyReceived], T.[UnitCost], T.[ExtCost], T.[TaxID], T.[TaxAmount], T.[LineTotal], T.[Notes] FROM [PurchaseOrderLabTest] T INNER JOIN [PurchaseOrderLine] POL ON POL.[ID] = T.[PurchaseOrderLineID] LEFT JOIN [Product] P ON P.[ID] = T.[TestID] WHERE POL.[PurchaseOrderID] = %PurchaseOrderID%',
+    'Purchase order lab tests')
+GO
+-- The e-mail log header's status from its lines' statuses (EMAILLOGDETAIL_STATUS NumField1: 1 sent, 2 resent,
+-- 6 completed by hand, 9 cancelled are done; 4 pending, 7 created, 8 web pending, 11 scheduled are waiting;
+-- 3 resend failed, 5 send failed, 10 build failed have failed). Every line done gives Complete (EMAILLOG_STATUS 3);
+-- every line waiting, or no line, Pending (1); some waiting and some not, In progress (2); every line failed,
+-- Fail (4); done and failed lines only, Incomplete (5).
+CREATE PROCEDURE [dbo].[UpdateEmailLogHeaderStatus] @EmailLogHeaderID INT
+AS
+BEGIN
+    UPDATE [EmailLogHeader]
+    SET [StatusID] = ISNULL((SELECT TOP 1 [HS].[ID] FROM [Param] [HS]
+                             WHERE [HS].[Param] = 'EMAILLOG_STATUS'
+                               AND [HS].[NumField1] = (SELECT CASE
+                                      WHEN COUNT(*) = 0 THEN 1
+                                      WHEN SUM(CASE WHEN [LS].[NumField1] IN (1, 2, 6, 9) THEN 1 ELSE 0 END) = COUNT(*) THEN 3
+                                      WHEN SUM(CASE WHEN [LS].[NumField1] IN (4, 7, 8, 11) THEN 1 ELSE 0 END) = COUNT(*) THEN 1
+                                      WHEN SUM(CASE WHEN [LS].[NumField1] IN (4, 7, 8, 11) THEN 1 ELSE 0 END) > 0 THEN 2
+                                      WHEN SUM(CASE WHEN [LS].[NumField1] IN (3, 5, 10) THEN 1 ELSE 0 END) = COUNT(*) THEN 4
+                                      ELSE 5 END
+                                   FROM [EmailLogLines] [L]
+                                   LEFT JOIN [Param] [LS] ON [LS].[ID] = [L].[StatusID]
+                                   WHERE [L].[HeaderID] = @EmailLogHeaderID)
+                             ORDER BY [HS].[ID]), [StatusID]),
+        [LastUpdated] = GETDATE()
+    WHERE [ID] = @EmailLogHeaderID
+END
+GO
+-- The same for the header of one e-mail log line.
+CREATE PROCEDURE [dbo].[UpdateEmailLogHeaderStatus_ByLineID] @EmailLogLineID INT
+AS
+BEGIN
+    DECLARE @EmailLogHeaderID INT
+    SELECT @EmailLogHeaderID = [HeaderID] FROM [EmailLogLines] WHERE [ID] = @EmailLogLineID
+    EXEC [dbo].[UpdateEmailLogHeaderStatus] @EmailLogHeaderID
+END
 GO
 -- ==== End of the schema ====
