@@ -26,12 +26,6 @@ Public Module TestDatabase
 
     Private _sTemplateFile As String
 
-    ' Under Mono, System.Web's first use (HttpUtility.HtmlEncode, which the print jobs call) puts the
-    ' web configuration system in ConfigurationManager's place, and that one lacks this assembly's
-    ' settings (SqlServerProvider); Connect puts the client one, kept here, back.
-    Private ReadOnly _fldConfigSystem As Reflection.FieldInfo = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-    Private ReadOnly _objClientConfigSystem As Object = If(_fldConfigSystem Is Nothing, Nothing, _fldConfigSystem.GetValue(Nothing))
-
     ''' <summary>A new database file made from db/schema.sql: a copy of the one built for the first test of the run.</summary>
     Public Function CreateDatabase() As String
         If _sTemplateFile Is Nothing Then
@@ -80,7 +74,6 @@ Public Module TestDatabase
     ''' processor and parameters as the suite's programs do, with message boxes suppressed.
     ''' </summary>
     Public Function Connect(Optional ByVal sDatabaseFile As String = Nothing) As clsConnectionVars
-        If _objClientConfigSystem IsNot Nothing Then _fldConfigSystem.SetValue(Nothing, _objClientConfigSystem)
         Dim dbcConnector As New DBConnector.SQLServer
         If Not dbcConnector.OpenConnection("localhost", "", If(sDatabaseFile, CreateDatabase()), "", "") Then Throw dbcConnector.GetErrorException()
         Dim chlHandler As New CentralHandlerLibrary.Handler("DBStructure.Tests", True, 15000, False, Path.Combine(Path.GetTempPath(), "DBStructure.Tests.log"), "1.0")
