@@ -3732,7 +3732,7 @@ GO
 CREATE TABLE [FML_BatchCardLine] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [BatchCardID] INT NULL, [ProductID] INT NULL, [MixName] NVARCHAR(100) NULL, [StdQuantity] DECIMAL(18,4) NULL, [ActualQuantity] DECIMAL(18,4) NULL,
-    [UOMID] INT NULL, [SOHStdQuantity] DECIMAL(18,4) NULL, [SOHActualQty] DECIMAL(18,4) NULL, [SOHStdQtyCompleted] DECIMAL(18,4) NULL,
+    [UOMID] INT NULL, [SOHStdQuantity] DECIMAL(18,4) NULL, [SOHActualQty] DECIMAL(18,4) NULL, [SOHStdQtyCompleted] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [IsPackaging] INT NULL, [IsPrePack] INT NULL, [Notes] NVARCHAR(MAX) NULL, [ProductCost] DECIMAL(18,4) NULL,
     [TargetAmount] DECIMAL(18,4) NULL, [TargetUOMID] INT NULL, [Wastage] DECIMAL(18,4) NULL
 )
@@ -5262,6 +5262,15 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MASTE
     ('MASTER_BATCH_STATUS', 'CANCELLED', 'Cancelled', 6), ('MASTER_BATCH_STATUS', 'CHILDWIP', 'Child work in progress', 7),
     ('MASTER_BATCH_STATUS', 'ENTERED', 'Entered', 8)
 GO
+-- Cost updates: the costs a product's update may take (MFG_COST_UPDATE_GROUPS, NumField1 holds eMFGCostUpdateGroup) and the
+-- client preference group of its defaults (DEFAULT_METHOD, DRILL_DOWN, SHOW_...).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MFG_COST_UPDATE_GROUPS', 'THEORY', 'Theoretical', 1),
+    ('MFG_COST_UPDATE_GROUPS', 'ACTUAL', 'Last actual', 2), ('MFG_COST_UPDATE_GROUPS', 'AVERAGE', 'Average', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'MFG_COST_UPDATE', 'Manufacturing cost update')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'DEFAULT_METHOD', 'The costs a cost update takes by default')
+GO
 -- The kinds of procedure line (clsProcedureLineTypeVar): NumField1 holds eProcedureLineType.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PROCEDURE_LINE_TYPE', 'PROD', 'Product', 1),
     ('PROCEDURE_LINE_TYPE', 'STD', 'Standard comment', 2), ('PROCEDURE_LINE_TYPE', 'FREE', 'Free comment', 3)
@@ -5963,199 +5972,209 @@ CREATE TABLE [CustomerProductCost] (
     [LastUpdated] DATETIME NULL
 )
 GO
--- The area's database functions and procedure, written from their callers. They wait, commented out, until the
--- stand-in takes CREATE FUNCTION / CREATE PROCEDURE batches, recursive WITH and STRING_AGG ... WITHIN GROUP (issue 12);
--- then each line loses its leading "--   " and each "--   GO" becomes a GO line.
---   -- Where a completion or a plan falls (dbo.GetCompletionShiftDetails(date, ShiftID), CROSS APPLY in clsBatchCardPlan,
---   -- clsBatchCardCompletion, clsPlanMoveScheduledItems, clsShiftPlanning, clsTimeCard, clsModifyTraceabilityFunction):
---   -- the start of the shift that holds the date (a date alone is the shift starting that day; a time up to the end of an
---   -- overnight shift belongs to the shift that started the day before), that start's date, and the reporting date (the
---   -- start date moved on by the shift's ReportingDateAdjust days). No row for an unknown shift.
---   CREATE FUNCTION dbo.GetCompletionShiftDetails (@CompletionDate DATETIME, @ShiftID INT)
---   RETURNS TABLE
---   AS
---   RETURN
---       SELECT [D].[ShiftStartDateTime],
---              CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME) AS [ShiftStartDateOnly],
---              DATEADD(day, [D].[ReportingDateAdjust], CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME)) AS [ShiftReportingDate]
---       FROM (SELECT DATEADD(minute, [M].[StartMinutes],
---                        DATEADD(day, CASE WHEN [M].[Minutes] > 0 AND [M].[EndMinutes] < [M].[StartMinutes] AND [M].[Minutes] <= [M].[EndMinutes] THEN -1 ELSE 0 END, [M].[Day])) AS [ShiftStartDateTime],
---                    [M].[ReportingDateAdjust]
---             FROM (SELECT CAST(CAST(@CompletionDate AS DATE) AS DATETIME) AS [Day],
---                          DATEDIFF(minute, CAST(CAST(@CompletionDate AS DATE) AS DATETIME), @CompletionDate) AS [Minutes],
---                          DATEDIFF(minute, CAST(CAST([Shift].[StartTime] AS DATE) AS DATETIME), [Shift].[StartTime]) AS [StartMinutes],
---                          DATEDIFF(minute, CAST(CAST([Shift].[EndTime] AS DATE) AS DATETIME), [Shift].[EndTime]) AS [EndMinutes],
---                          [Shift].[ReportingDateAdjust]
---                   FROM [Shift]
---                   WHERE [Shift].[ID] = @ShiftID) AS [M]) AS [D]
---   GO
---   -- The batch cards of a master batch and all their sub batches (EXEC FML_MasterBatchGetSubBatches in clsMasterBatch and
---   -- clsMasterBatchPlanning): one row of two comma lists in the same order, the batch card IDs and their dependency depth
---   -- (1 for the master batch's own cards, one more for each level of sub batch below), deepest first, so a caller that
---   -- reads the lists from the end meets each parent before its children. Empty lists when there are none.
---   CREATE PROCEDURE FML_MasterBatchGetSubBatches
---       @MasterBatchID INT
---   AS
---   BEGIN
---       WITH [SubBatches] ([ID], [Depth]) AS (
---           SELECT [BC].[ID], 1
---           FROM [FML_BatchCard] [BC]
---           WHERE [BC].[MasterBatchID] = @MasterBatchID
---             AND NOT EXISTS (SELECT 1 FROM [FML_BatchCard] [P]
---                             WHERE [P].[ID] = [BC].[ParentBatchCardID] AND [P].[ID] <> [BC].[ID] AND [P].[MasterBatchID] = @MasterBatchID)
---           UNION ALL
---           SELECT [C].[ID], [S].[Depth] + 1
---           FROM [FML_BatchCard] [C]
---           INNER JOIN [SubBatches] [S] ON [C].[ParentBatchCardID] = [S].[ID] AND [C].[ID] <> [S].[ID]
---       )
---       SELECT ISNULL(STRING_AGG(CAST([ID] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [BatchCardIDs],
---              ISNULL(STRING_AGG(CAST([Depth] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [Depths]
---       FROM [SubBatches]
---   END
---   GO
---   -- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
---   -- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
---   CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
---   RETURNS DECIMAL(18,6)
---   AS
---   BEGIN
---       RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
---                      WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
---                      ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
---   END
---   GO
---   -- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
---   -- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
---   -- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
---   CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
---   RETURNS DECIMAL(18,6)
---   AS
---   BEGIN
---       RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
---                                  WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
---                                  ORDER BY [Active] DESC, [ID]), 1)
---   END
---   GO
---   -- shared with transport: a UTC date and time in a time zone's local time (dbo.ConvertFromUTCDate(date, TimeZoneID,
---   -- Offset, DSTUsedFlag), clsQA_Answer, clsPreTripAnswerLine, clsWorkDiaryLine): the zone's offset in hours, one hour
---   -- more when the zone uses daylight saving and a [TimeZoneDSTDate] period of the zone holds the date, as
---   -- clsTimeZone.GetOffset reckons it.
---   CREATE FUNCTION dbo.ConvertFromUTCDate (@UTCDate DATETIME, @TimeZoneID INT, @Offset FLOAT, @DSTUsedFlag INT)
---   RETURNS DATETIME
---   AS
---   BEGIN
---       RETURN DATEADD(minute, CAST(ROUND((@Offset
---                  + CASE WHEN @DSTUsedFlag = 1 AND EXISTS (SELECT 1 FROM [TimeZoneDSTDate]
---                                                           WHERE [TimeZoneID] = @TimeZoneID
---                                                             AND [StartDate] <= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate)
---                                                             AND [EndDate] >= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate))
---                         THEN 1 ELSE 0 END) * 60, 0) AS INT), @UTCDate)
---   END
---   GO
---   -- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
---   -- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
---   -- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
---   -- its own formula is costed through that formula's lines instead), over the units a base batch makes (BaseQty in the
---   -- formula's unit, turned into the product's stock unit). Labour and overhead: the default procedure's hours for the
---   -- product per base batch at the direct and overhead hourly rates of the formula's default work centre, over the same
---   -- units. External: 0 (a formula has no outside processes). @BestListOnly and @ShowZeroCosts are the list's display
---   -- choices: with @ShowZeroCosts 0 a product whose costs are all 0 gives no row.
---   CREATE FUNCTION dbo.GetFormulaCosts (@ProductID INT, @CostDate DATETIME, @DrillDown INT, @BestListOnly INT,
---                                        @ShowZeroCosts INT, @PricingMethod INT, @CustomerID INT)
---   RETURNS TABLE
---   AS
---   RETURN
---       WITH [Lines] ([ProductID], [Factor], [IsPackaging], [Depth]) AS (
---           SELECT [L].[ProductID], CAST([L].[Quantity] AS FLOAT), [L].[IsPackaging], 1
---           FROM [Product] [P]
---           INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [P].[FormulaID] AND [L].[ProductID] > 0
---           WHERE [P].[ID] = @ProductID
---           UNION ALL
---           SELECT [L].[ProductID], [X].[Factor] * [L].[Quantity] / [F].[BaseQty], [X].[IsPackaging], [X].[Depth] + 1
---           FROM [Lines] [X]
---           INNER JOIN [Product] [P] ON [P].[ID] = [X].[ProductID] AND [P].[FormulaID] > 0
---           INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
---           INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [F].[ID] AND [L].[ProductID] > 0
---           WHERE @DrillDown = 1 AND [X].[Depth] < 20
---       ),
---       [Costed] ([IsPackaging], [Cost]) AS (
---           SELECT [X].[IsPackaging],
---                  [X].[Factor] * ISNULL(CASE WHEN @PricingMethod = 1 THEN
---                                            (SELECT TOP 1 [CPC].[CostPrice] FROM [CustomerProductCost] [CPC]
---                                             WHERE [CPC].[CustomerID] = @CustomerID AND [CPC].[ProductID] = [X].[ProductID] AND [CPC].[EffectiveDate] <= @CostDate
---                                             ORDER BY [CPC].[EffectiveDate] DESC, [CPC].[ID] DESC)
---                                        END, dbo.GetProductCost([X].[ProductID], @CostDate))
---           FROM [Lines] [X]
---           WHERE NOT (@DrillDown = 1 AND EXISTS (SELECT 1 FROM [Product] [P2]
---                                                 INNER JOIN [FML_Formula] [F2] ON [F2].[ID] = [P2].[FormulaID] AND [F2].[BaseQty] > 0
---                                                 INNER JOIN [FML_FormulaLine] [L2] ON [L2].[FormulaID] = [F2].[ID] AND [L2].[ProductID] > 0
---                                                 WHERE [P2].[ID] = [X].[ProductID]))
---       ),
---       [Batch] ([ProductID], [Units], [LabourHours], [OverheadHours], [DirectHour], [OverheadHour]) AS (
---           SELECT [P].[ID],
---                  [F].[BaseQty] * ISNULL((SELECT TOP 1 [U].[ConversionQty] FROM [ProdAltUOM] [U] WHERE [U].[ProductID] = [P].[ID] AND [U].[UOMID] = [F].[UOMID] ORDER BY [U].[Active] DESC, [U].[ID]), 1),
---                  ISNULL((SELECT TOP 1 [PFP].[LabourHours] FROM [FML_Procedure] [PR]
---                          INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
---                          WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
---                  ISNULL((SELECT TOP 1 [PFP].[OverheadHours] FROM [FML_Procedure] [PR]
---                          INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
---                          WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
---                  ISNULL((SELECT TOP 1 [WC].[DirectHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
---                          WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0),
---                  ISNULL((SELECT TOP 1 [WC].[OverheadHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
---                          WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0)
---           FROM [Product] [P]
---           INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
---           WHERE [P].[ID] = @ProductID
---       )
---       SELECT [B].[ProductID],
---              ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 0), 0) / [B].[Units] AS [MaterialCost],
---              [B].[LabourHours] * [B].[DirectHour] / [B].[Units] AS [LabourCost],
---              [B].[OverheadHours] * [B].[OverheadHour] / [B].[Units] AS [OverheadCost],
---              ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 1), 0) / [B].[Units] AS [PackagingCost],
---              CAST(0 AS FLOAT) AS [ExternalCost]
---       FROM [Batch] [B]
---       WHERE [B].[Units] > 0
---         AND (@ShowZeroCosts = 1 OR ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C]), 0) + [B].[LabourHours] * [B].[DirectHour] + [B].[OverheadHours] * [B].[OverheadHour] > 0)
---   GO
---   -- The theoretical unit costs of a product made by a bill of materials (SELECT * FROM dbo.GetBOMProducts(BOMID, date,
---   -- 1, 1) in clsMFG_CostUpdate): one row for the BOM's product. Material: every component at the foot of the BOM's tree
---   -- at its cost on the date, times the quantities down its branch. With @IncludeRouting 1 labour and overhead come from
---   -- the operations of the BOM's default routing: set-up hours spread over the routing's batch size plus fabrication
---   -- hours, at the direct and overhead hourly rates of each operation's work centre; operations at an offsite work
---   -- centre give their process unit cost as the external cost instead. @SummaryOnly 1 (the only value its callers pass)
---   -- gives that one row.
---   CREATE FUNCTION dbo.GetBOMProducts (@BOMID INT, @CostDate DATETIME, @SummaryOnly INT, @IncludeRouting INT)
---   RETURNS TABLE
---   AS
---   RETURN
---       WITH [Tree] ([ID], [ProductID], [Factor], [Depth]) AS (
---           SELECT [BP].[ID], [BP].[ProductID], CAST(1 AS FLOAT), 0
---           FROM [MFG_BOMProcess] [BP]
---           WHERE [BP].[BOMID] = @BOMID AND [BP].[ParentID] = 0
---           UNION ALL
---           SELECT [C].[ID], [C].[ProductID], [T].[Factor] * [C].[Quantity], [T].[Depth] + 1
---           FROM [Tree] [T]
---           INNER JOIN [MFG_BOMProcess] [C] ON [C].[ParentID] = [T].[ID] AND [C].[BOMID] = @BOMID AND [C].[ID] <> [T].[ID]
---           WHERE [T].[Depth] < 20
---       ),
---       [Operations] ([Hours], [DirectHour], [OverheadHour], [Offsite], [ProcessUnitCost]) AS (
---           SELECT [O].[SetupHours] / CASE WHEN [R].[BatchSize] > 0 THEN [R].[BatchSize] ELSE 1 END + [O].[FabricationHours],
---                  [WC].[DirectHour], [WC].[OverheadHour], [WC].[Offsite], [O].[ProcessUnitCost]
---           FROM [MFG_RoutingDetail] [R]
---           INNER JOIN [MFG_RoutingOperation] [O] ON [O].[RoutingDetailID] = [R].[ID]
---           INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [O].[WorkCentreID]
---           WHERE [R].[BOMID] = @BOMID AND [R].[DefaultEntry] = 1 AND [R].[Active] = 1 AND @IncludeRouting = 1
---       )
---       SELECT [B].[ProductID],
---              ISNULL((SELECT SUM([T].[Factor] * dbo.GetProductCost([T].[ProductID], @CostDate)) FROM [Tree] [T]
---                      WHERE [T].[Depth] > 0 AND NOT EXISTS (SELECT 1 FROM [MFG_BOMProcess] [K] WHERE [K].[ParentID] = [T].[ID] AND [K].[BOMID] = @BOMID AND [K].[ID] <> [T].[ID])), 0) AS [MaterialCost],
---              ISNULL((SELECT SUM([O].[Hours] * [O].[DirectHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [LabourCost],
---              ISNULL((SELECT SUM([O].[Hours] * [O].[OverheadHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [OverheadCost],
---              ISNULL((SELECT SUM([O].[ProcessUnitCost]) FROM [Operations] [O] WHERE [O].[Offsite] <> 0), 0) AS [ExternalCost]
---       FROM [MFG_BOM] [B]
---       WHERE [B].[ID] = @BOMID AND @SummaryOnly = 1
---   GO
+-- Where a completion or a plan falls (dbo.GetCompletionShiftDetails(date, ShiftID), CROSS APPLY in clsBatchCardPlan,
+-- clsBatchCardCompletion, clsPlanMoveScheduledItems, clsShiftPlanning, clsTimeCard, clsModifyTraceabilityFunction):
+-- the start of the shift that holds the date (a date alone is the shift starting that day; a time up to the end of an
+-- overnight shift belongs to the shift that started the day before), that start's date, and the reporting date (the
+-- start date moved on by the shift's ReportingDateAdjust days). No row for an unknown shift.
+CREATE FUNCTION dbo.GetCompletionShiftDetails (@CompletionDate DATETIME, @ShiftID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT [D].[ShiftStartDateTime],
+           CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME) AS [ShiftStartDateOnly],
+           DATEADD(day, [D].[ReportingDateAdjust], CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME)) AS [ShiftReportingDate]
+    FROM (SELECT DATEADD(minute, [M].[StartMinutes],
+                     DATEADD(day, CASE WHEN [M].[Minutes] > 0 AND [M].[EndMinutes] < [M].[StartMinutes] AND [M].[Minutes] <= [M].[EndMinutes] THEN -1 ELSE 0 END, [M].[Day])) AS [ShiftStartDateTime],
+                 [M].[ReportingDateAdjust]
+          FROM (SELECT CAST(CAST(@CompletionDate AS DATE) AS DATETIME) AS [Day],
+                       DATEDIFF(minute, CAST(CAST(@CompletionDate AS DATE) AS DATETIME), @CompletionDate) AS [Minutes],
+                       DATEDIFF(minute, CAST(CAST([Shift].[StartTime] AS DATE) AS DATETIME), [Shift].[StartTime]) AS [StartMinutes],
+                       DATEDIFF(minute, CAST(CAST([Shift].[EndTime] AS DATE) AS DATETIME), [Shift].[EndTime]) AS [EndMinutes],
+                       [Shift].[ReportingDateAdjust]
+                FROM [Shift]
+                WHERE [Shift].[ID] = @ShiftID) AS [M]) AS [D]
+)
+GO
+-- The batch cards of a master batch and all their sub batches (EXEC FML_MasterBatchGetSubBatches in clsMasterBatch and
+-- clsMasterBatchPlanning): one row of two comma lists in the same order, the batch card IDs and their dependency depth
+-- (1 for the master batch's own cards, one more for each level of sub batch below), deepest first, so a caller that
+-- reads the lists from the end meets each parent before its children. Empty lists when there are none.
+CREATE PROCEDURE FML_MasterBatchGetSubBatches
+    @MasterBatchID INT
+AS
+BEGIN
+    WITH [SubBatches] ([ID], [Depth]) AS (
+        SELECT [BC].[ID], 1
+        FROM [FML_BatchCard] [BC]
+        WHERE [BC].[MasterBatchID] = @MasterBatchID
+          AND NOT EXISTS (SELECT 1 FROM [FML_BatchCard] [P]
+                          WHERE [P].[ID] = [BC].[ParentBatchCardID] AND [P].[ID] <> [BC].[ID] AND [P].[MasterBatchID] = @MasterBatchID)
+        UNION ALL
+        SELECT [C].[ID], [S].[Depth] + 1
+        FROM [FML_BatchCard] [C]
+        INNER JOIN [SubBatches] [S] ON [C].[ParentBatchCardID] = [S].[ID] AND [C].[ID] <> [S].[ID]
+    ),
+    [Numbered] ([ID], [Depth], [N]) AS (
+        SELECT [ID], [Depth], ROW_NUMBER() OVER (ORDER BY [Depth] DESC, [ID])
+        FROM [SubBatches]
+    ),
+    [Joined] ([N], [IDs], [Depths]) AS (
+        SELECT [N], CAST([ID] AS NVARCHAR(MAX)), CAST([Depth] AS NVARCHAR(MAX))
+        FROM [Numbered]
+        WHERE [N] = 1
+        UNION ALL
+        SELECT [X].[N], [J].[IDs] + ',' + CAST([X].[ID] AS NVARCHAR(MAX)), [J].[Depths] + ',' + CAST([X].[Depth] AS NVARCHAR(MAX))
+        FROM [Joined] [J]
+        INNER JOIN [Numbered] [X] ON [X].[N] = [J].[N] + 1
+    )
+    SELECT ISNULL((SELECT TOP 1 [IDs] FROM [Joined] ORDER BY [N] DESC), '') AS [BatchCardIDs],
+           ISNULL((SELECT TOP 1 [Depths] FROM [Joined] ORDER BY [N] DESC), '') AS [Depths]
+END
+GO
+-- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
+-- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
+CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
+                   WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
+                   ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
+END
+GO
+-- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
+-- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
+-- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
+CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
+                               WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
+                               ORDER BY [Active] DESC, [ID]), 1)
+END
+GO
+-- shared with transport: a UTC date and time in a time zone's local time (dbo.ConvertFromUTCDate(date, TimeZoneID,
+-- Offset, DSTUsedFlag), clsQA_Answer, clsPreTripAnswerLine, clsWorkDiaryLine): the zone's offset in hours, one hour
+-- more when the zone uses daylight saving and a [TimeZoneDSTDate] period of the zone holds the date, as
+-- clsTimeZone.GetOffset reckons it.
+CREATE FUNCTION dbo.ConvertFromUTCDate (@UTCDate DATETIME, @TimeZoneID INT, @Offset FLOAT, @DSTUsedFlag INT)
+RETURNS DATETIME
+AS
+BEGIN
+    RETURN DATEADD(minute, CAST(ROUND((@Offset
+               + CASE WHEN @DSTUsedFlag = 1 AND EXISTS (SELECT 1 FROM [TimeZoneDSTDate]
+                                                        WHERE [TimeZoneID] = @TimeZoneID
+                                                          AND [StartDate] <= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate)
+                                                          AND [EndDate] >= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate))
+                      THEN 1 ELSE 0 END) * 60, 0) AS INT), @UTCDate)
+END
+GO
+-- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
+-- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
+-- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
+-- its own formula is costed through that formula's lines instead), over the units a base batch makes (BaseQty in the
+-- formula's unit, turned into the product's stock unit). Labour and overhead: the default procedure's hours for the
+-- product per base batch at the direct and overhead hourly rates of the formula's default work centre, over the same
+-- units. External: 0 (a formula has no outside processes). @BestListOnly and @ShowZeroCosts are the list's display
+-- choices: with @ShowZeroCosts 0 a product whose costs are all 0 gives no row.
+CREATE FUNCTION dbo.GetFormulaCosts (@ProductID INT, @CostDate DATETIME, @DrillDown INT, @BestListOnly INT,
+                                     @ShowZeroCosts INT, @PricingMethod INT, @CustomerID INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH [Lines] ([ProductID], [Factor], [IsPackaging], [Depth]) AS (
+        SELECT [L].[ProductID], CAST([L].[Quantity] AS FLOAT), [L].[IsPackaging], 1
+        FROM [Product] [P]
+        INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [P].[FormulaID] AND [L].[ProductID] > 0
+        WHERE [P].[ID] = @ProductID
+        UNION ALL
+        SELECT [L].[ProductID], [X].[Factor] * [L].[Quantity] / [F].[BaseQty], [X].[IsPackaging], [X].[Depth] + 1
+        FROM [Lines] [X]
+        INNER JOIN [Product] [P] ON [P].[ID] = [X].[ProductID] AND [P].[FormulaID] > 0
+        INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
+        INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [F].[ID] AND [L].[ProductID] > 0
+        WHERE @DrillDown = 1 AND [X].[Depth] < 20
+    ),
+    [Costed] ([IsPackaging], [Cost]) AS (
+        SELECT [X].[IsPackaging],
+               [X].[Factor] * ISNULL(CASE WHEN @PricingMethod = 1 THEN
+                                         (SELECT TOP 1 [CPC].[CostPrice] FROM [CustomerProductCost] [CPC]
+                                          WHERE [CPC].[CustomerID] = @CustomerID AND [CPC].[ProductID] = [X].[ProductID] AND [CPC].[EffectiveDate] <= @CostDate
+                                          ORDER BY [CPC].[EffectiveDate] DESC, [CPC].[ID] DESC)
+                                     END, dbo.GetProductCost([X].[ProductID], @CostDate))
+        FROM [Lines] [X]
+        WHERE NOT (@DrillDown = 1 AND EXISTS (SELECT 1 FROM [Product] [P2]
+                                              INNER JOIN [FML_Formula] [F2] ON [F2].[ID] = [P2].[FormulaID] AND [F2].[BaseQty] > 0
+                                              INNER JOIN [FML_FormulaLine] [L2] ON [L2].[FormulaID] = [F2].[ID] AND [L2].[ProductID] > 0
+                                              WHERE [P2].[ID] = [X].[ProductID]))
+    ),
+    [Batch] ([ProductID], [Units], [LabourHours], [OverheadHours], [DirectHour], [OverheadHour]) AS (
+        SELECT [P].[ID],
+               [F].[BaseQty] * ISNULL((SELECT TOP 1 [U].[ConversionQty] FROM [ProdAltUOM] [U] WHERE [U].[ProductID] = [P].[ID] AND [U].[UOMID] = [F].[UOMID] ORDER BY [U].[Active] DESC, [U].[ID]), 1),
+               ISNULL((SELECT TOP 1 [PFP].[LabourHours] FROM [FML_Procedure] [PR]
+                       INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
+                       WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
+               ISNULL((SELECT TOP 1 [PFP].[OverheadHours] FROM [FML_Procedure] [PR]
+                       INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
+                       WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
+               ISNULL((SELECT TOP 1 [WC].[DirectHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
+                       WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0),
+               ISNULL((SELECT TOP 1 [WC].[OverheadHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
+                       WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0)
+        FROM [Product] [P]
+        INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
+        WHERE [P].[ID] = @ProductID
+    )
+    SELECT [B].[ProductID],
+           ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 0), 0) / [B].[Units] AS [MaterialCost],
+           [B].[LabourHours] * [B].[DirectHour] / [B].[Units] AS [LabourCost],
+           [B].[OverheadHours] * [B].[OverheadHour] / [B].[Units] AS [OverheadCost],
+           ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 1), 0) / [B].[Units] AS [PackagingCost],
+           CAST(0 AS FLOAT) AS [ExternalCost]
+    FROM [Batch] [B]
+    WHERE [B].[Units] > 0
+      AND (@ShowZeroCosts = 1 OR ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C]), 0) + [B].[LabourHours] * [B].[DirectHour] + [B].[OverheadHours] * [B].[OverheadHour] > 0)
+GO
+-- The theoretical unit costs of a product made by a bill of materials (SELECT * FROM dbo.GetBOMProducts(BOMID, date,
+-- 1, 1) in clsMFG_CostUpdate): one row for the BOM's product. Material: every component at the foot of the BOM's tree
+-- at its cost on the date, times the quantities down its branch. With @IncludeRouting 1 labour and overhead come from
+-- the operations of the BOM's default routing: set-up hours spread over the routing's batch size plus fabrication
+-- hours, at the direct and overhead hourly rates of each operation's work centre; operations at an offsite work
+-- centre give their process unit cost as the external cost instead. @SummaryOnly 1 (the only value its callers pass)
+-- gives that one row.
+CREATE FUNCTION dbo.GetBOMProducts (@BOMID INT, @CostDate DATETIME, @SummaryOnly INT, @IncludeRouting INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH [Tree] ([ID], [ProductID], [Factor], [Depth]) AS (
+        SELECT [BP].[ID], [BP].[ProductID], CAST(1 AS FLOAT), 0
+        FROM [MFG_BOMProcess] [BP]
+        WHERE [BP].[BOMID] = @BOMID AND [BP].[ParentID] = 0
+        UNION ALL
+        SELECT [C].[ID], [C].[ProductID], [T].[Factor] * [C].[Quantity], [T].[Depth] + 1
+        FROM [Tree] [T]
+        INNER JOIN [MFG_BOMProcess] [C] ON [C].[ParentID] = [T].[ID] AND [C].[BOMID] = @BOMID AND [C].[ID] <> [T].[ID]
+        WHERE [T].[Depth] < 20
+    ),
+    [Operations] ([Hours], [DirectHour], [OverheadHour], [Offsite], [ProcessUnitCost]) AS (
+        SELECT [O].[SetupHours] / CASE WHEN [R].[BatchSize] > 0 THEN [R].[BatchSize] ELSE 1 END + [O].[FabricationHours],
+               [WC].[DirectHour], [WC].[OverheadHour], [WC].[Offsite], [O].[ProcessUnitCost]
+        FROM [MFG_RoutingDetail] [R]
+        INNER JOIN [MFG_RoutingOperation] [O] ON [O].[RoutingDetailID] = [R].[ID]
+        INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [O].[WorkCentreID]
+        WHERE [R].[BOMID] = @BOMID AND [R].[DefaultEntry] = 1 AND [R].[Active] = 1 AND @IncludeRouting = 1
+    )
+    SELECT [B].[ProductID],
+           ISNULL((SELECT SUM([T].[Factor] * dbo.GetProductCost([T].[ProductID], @CostDate)) FROM [Tree] [T]
+                   WHERE [T].[Depth] > 0 AND NOT EXISTS (SELECT 1 FROM [MFG_BOMProcess] [K] WHERE [K].[ParentID] = [T].[ID] AND [K].[BOMID] = @BOMID AND [K].[ID] <> [T].[ID])), 0) AS [MaterialCost],
+           ISNULL((SELECT SUM([O].[Hours] * [O].[DirectHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [LabourCost],
+           ISNULL((SELECT SUM([O].[Hours] * [O].[OverheadHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [OverheadCost],
+           ISNULL((SELECT SUM([O].[ProcessUnitCost]) FROM [Operations] [O] WHERE [O].[Offsite] <> 0), 0) AS [ExternalCost]
+    FROM [MFG_BOM] [B]
+    WHERE [B].[ID] = @BOMID AND @SummaryOnly = 1
+GO
 -- Stored statement grdStockPutawayBatchBin (clsPutAwayBatchBin.GetPutAwayBatchBins): the batches and bins of a put-away
 -- (%PutAwayID%), every column Populate_WMS_PutAwayBatchBin reads, with the product and bin the grid shows (%LangID%).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])

@@ -438,7 +438,7 @@ EarlyExit:
             sSQL = " SELECT "
             If bMinusOtherCompletionsWithSamePlanDetails Then
                 sSQL += " ISNULL(SUM(dbo.ConvertToProductUOM(BCC.ProductID, BCC.UOMID, BCC.ActualQty)),0) - "
-                sSQL += "   ISNULL((SELECT SUM([Quantity]) WHERE BatchCardID = " + CStr(lBatchCardID) + "),0) AS [ActualQty] "
+                sSQL += "   ISNULL((SELECT SUM([Quantity]) FROM FML_BatchCardPlan WHERE BatchCardID = " + CStr(lBatchCardID) + "),0) AS [ActualQty] "
             Else
                 sSQL += " ISNULL(SUM(dbo.ConvertToProductUOM(BCC.ProductID, BCC.UOMID, BCC.ActualQty)),0) AS [ActualQty] "
             End If

@@ -51,4 +51,85 @@ Public Class CostUpdateTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>Inserts a product row with the given code and a cost from 2026 on; returns its ID.</summary>
+    Private Shared Function SeedCostedProduct(typConnection As clsConnectionVars, sCode As String, decCost As Decimal) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+        Dim lProductID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice], [MaterialCost]) VALUES (@ProductID, '2026-01-01T00:00:00', @Cost, @Cost)",
+                                                       New Hashtable From {{"@ProductID", lProductID}, {"@Cost", decCost}}))
+        Return lProductID
+    End Function
+
+    ''' <summary>The cost update's default method, as a client sets it up: the theoretical costs.</summary>
+    Private Shared Sub SeedTheoreticalDefault(typConnection As clsConnectionVars)
+        Dim colParameters As New Hashtable From {{"@GroupID", clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "MFG_COST_UPDATE").ID},
+                                                 {"@MethodID", clsParamVar.GetID(typConnection, "MFG_COST_UPDATE_GROUPS", eMFGCostUpdateGroup.Theoretical, ManageParameters.ReturnTypes.NumField1)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DEFAULT_METHOD', @MethodID)", colParameters))
+    End Sub
+
+    ''' <summary>The cost row the update wrote for the product, from 1 March 2027 on.</summary>
+    Private Shared Function CostOn(typConnection As clsConnectionVars, lProductID As Long) As DataRow
+        Dim rowCost As DataRow = typConnection.dbcConnector.GetDataSet("SELECT TOP 1 [CostPrice], [MaterialCost], [LabourCost], [OverheadCost], [PackagingCost], [EffectiveDate] FROM [ProductCost] WHERE [ProductID] = @ProductID ORDER BY [ID] DESC",
+                                                                      New Hashtable From {{"@ProductID", lProductID}}).Tables(0).Rows(0)
+        Assert.Equal(#3/1/2027#, CDate(rowCost("EffectiveDate")))
+        Return rowCost
+    End Function
+
+    <Fact>
+    Public Sub ProductMadeByABillOfMaterialsIsCostedFromItsComponentsAndRouting()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "MFG_COST_UPDATE", "MFG_CostUpdate", "UpdateNo", "U")
+        SeedTheoreticalDefault(typConnection)
+        Dim lTable As Long = SeedCostedProduct(typConnection, "TABLE", 0)
+        Dim lLeg As Long = SeedCostedProduct(typConnection, "LEG", 2)
+        Dim lTop As Long = SeedCostedProduct(typConnection, "TOP", 10)
+        Dim typBOM As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True},
+                            New cls_MFG_BOMProcess With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lLeg, .Quantity = 4, ._IsNew = True},
+                            New cls_MFG_BOMProcess With {.ID = 3, .ParentID = 1, .SortingPosition = 3, .ProductID = lTop, .Quantity = 1, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "ASSY", .Description = "Assembly", .NoShifts = 1, .HoursDay = 8, .DirectHour = 40, .OverheadHour = 10}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        ' Half an hour to set up a batch of two, then half an hour a table.
+        Dim typRouting As New cls_MFG_RoutingDetail With {.BOMID = typBOM.ID, .BatchSize = 2}
+        typRouting.OperationLines = {New cls_MFG_RoutingOperation With {.OperationNo = 10, .OperationDesc = "Assemble", .WorkCentreID = typCentre.ID, .SetupHours = 0.5, .FabricationHours = 0.5}}
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typRouting, typConnection))
+
+        Assert.True(clsMFG_CostUpdate.UpdateProductCosts(New List(Of Long) From {lTable}, #3/1/2027#, False, typConnection))
+
+        ' Material 4 x 2 + 10; labour (0.25 + 0.5) hours at 40; overhead at 10.
+        Dim rowCost As DataRow = CostOn(typConnection, lTable)
+        Assert.Equal(18D, CDec(rowCost("MaterialCost")))
+        Assert.Equal(30D, CDec(rowCost("LabourCost")))
+        Assert.Equal(7.5D, CDec(rowCost("OverheadCost")))
+        Assert.Equal(55.5D, CDec(rowCost("CostPrice")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProductMadeByAFormulaIsCostedFromItsLinesPerBaseQuantity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "MFG_COST_UPDATE", "MFG_CostUpdate", "UpdateNo", "U")
+        SeedTheoreticalDefault(typConnection)
+        Dim lPaint As Long = SeedCostedProduct(typConnection, "PAINT", 0)
+        Dim lResin As Long = SeedCostedProduct(typConnection, "RESIN", 2)
+        Dim lPigment As Long = SeedCostedProduct(typConnection, "PIGMENT", 10)
+        Dim lTin As Long = SeedCostedProduct(typConnection, "TIN", 0.5D)
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lResin, .Quantity = 60})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .TopLevel = 1, .SortingPosition = 2, .ProductID = lPigment, .Quantity = 40})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 3, .TopLevel = 1, .SortingPosition = 3, .ProductID = lTin, .Quantity = 100, .IsPackaging = YesNoType.Yes})
+        typFormula.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lPaint, .IsDefault = 1})
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+
+        Assert.True(clsMFG_CostUpdate.UpdateProductCosts(New List(Of Long) From {lPaint}, #3/1/2027#, True, typConnection))
+
+        ' A base batch of 100: (60 x 2 + 40 x 10) / 100 of material and 100 tins of 0.5 / 100 of packaging.
+        Dim rowCost As DataRow = CostOn(typConnection, lPaint)
+        Assert.Equal(5.2D, CDec(rowCost("MaterialCost")))
+        Assert.Equal(0.5D, CDec(rowCost("PackagingCost")))
+        Assert.Equal(5.7D, CDec(rowCost("CostPrice")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

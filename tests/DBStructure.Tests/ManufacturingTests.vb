@@ -144,11 +144,12 @@ Public Class ManufacturingTests
         typProcedure.ProcedureFinProducts.Add(New cls_FML_ProcedureFinProduct With {.ProductID = lPaint, .UnitsPerHour = 100, .NumberOfPersons = 2})
 
         Assert.True(clsProcedure.InsertFML_Procedure(typProcedure, typConnection))
-        Dim typRead As cls_FML_Procedure = clsProcedure.GetFML_Procedure(typProcedure.ID, typConnection, True)
+        Dim typRead As cls_FML_Procedure = clsProcedure.GetFML_Procedure(typProcedure.ID, typConnection)
 
         ' The first procedure of a formula is issue 1 and its default.
         Assert.Equal(1, typRead.IssueNo)
         Assert.Equal(YesNoType.Yes, typRead.DefaultEntry)
+        Assert.Equal("PAINT", typRead.Formula.Code)
         ' Each line shows what its type points at: the product, the standard comment or its own text.
         Dim arrLines() As cls_FML_ProcedureLine = clsProcedureLine.GetProcedureLinesStruct(typProcedure.ID, typConnection)
         Assert.Equal({"RESIN", "STIR", ""}, arrLines.Select(Function(l) l._ReferenceCode).ToArray)

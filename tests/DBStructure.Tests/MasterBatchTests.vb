@@ -53,4 +53,25 @@ Public Class MasterBatchTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub MasterBatchIsReadBackWithItsBatchCards()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = NewMasterBatch(typConnection, lResin)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+
+        Dim typRead As cls_FML_MasterBatch = clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection, True)
+
+        Assert.Equal("M0001", typRead.BatchNumber)
+        Assert.Equal(300.0, typRead.Quantity)
+        Assert.Equal("For the spring range", typRead.Notes)
+        Assert.Equal({100.0, 200.0}, typRead.BatchLines.Select(Function(c) c.Quantity).OrderBy(Function(d) d).ToArray)
+        ' Its cards, found through FML_MasterBatchGetSubBatches.
+        Dim sIDs As String = ""
+        Assert.True(clsMasterBatch.GetAllChildBatchCardIDs(typMaster.ID, sIDs, typConnection))
+        Assert.Equal(typRead.BatchLines.Select(Function(c) c.ID).OrderBy(Function(l) l).ToArray, sIDs.Split(","c).Select(Function(s) CLng(s)).OrderBy(Function(l) l).ToArray)
+        Assert.False(typRead._HasChildren)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -122,4 +122,27 @@ Public Class PlanningTests
         Assert.Equal(0D, clsBatchPlanning.GetMultipleOfDifference(1234, 0, typConnection))
     End Sub
 
+    <Fact>
+    Public Sub PlanOnTheSameShiftDayIsMergedAndReadWithItsShiftStart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lCardID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
+        Dim typPlan As New cls_FML_BatchCardPlan With {.BatchCardID = lCardID, .WarehouseID = 3, .WorkCentreID = lWorkCentreID, .ShiftID = lShiftID,
+                                                      .BatchDateTime = #1/4/2027 8:00:00 AM#, .ShiftStartDate = #1/4/2027#, .DurationHours = 2, .Quantity = 200}
+        Assert.True(clsBatchCardPlan.InsertOrMergeFML_BatchCardPlan(typPlan, typConnection))
+
+        ' A second plan the same day on the same shift adds to the first.
+        Assert.True(clsBatchCardPlan.InsertOrMergeFML_BatchCardPlan(New cls_FML_BatchCardPlan With {.BatchCardID = lCardID, .WarehouseID = 3, .WorkCentreID = lWorkCentreID, .ShiftID = lShiftID,
+                                                                                                     .BatchDateTime = #1/4/2027 1:00:00 PM#, .ShiftStartDate = #1/4/2027#, .DurationHours = 1, .Quantity = 100}, typConnection))
+
+        Dim lstPlans As List(Of cls_FML_BatchCardPlan) = clsBatchCardPlan.GetFML_BatchCardPlans(lCardID, typConnection)
+        Assert.Equal(1, lstPlans.Count)
+        Assert.Equal(300.0, lstPlans(0).Quantity)
+        Assert.Equal(3.0, lstPlans(0).DurationHours)
+        ' The shift start is the shift's start time on that day.
+        Assert.Equal(#1/4/2027 8:00:00 AM#, lstPlans(0).ShiftStartDate)
+        Assert.True(clsBatchCardPlan.ExistFML_BatchCardPlan(typPlan, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -139,4 +139,29 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CompletionsAreTotalledByTheShiftTheyFellIn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim typNight As New cls_Shift With {.Code = "NIGHT", .Name = "NIGHT", .StartTime = #1/1/1900 10:00:00 PM#, .EndTime = #1/1/1900 6:00:00 AM#, .SpanMidnightFlag = YesNoType.Yes, .ReportingDateAdjust = 1,
+                                            .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typNight, typConnection))
+        Dim lNightID As Long = typConnection.dbcConnector.Identity
+        ' 40 of paint in drums of 20 (units 7) late on Monday night and 30 early Tuesday morning: one night shift.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, 7, 20)", New Hashtable From {{"@ProductID", lPaint}}))
+        For Each oCompletion In {New With {.Time = "2027-01-04T23:00:00", .Qty = 2, .UOM = 7}, New With {.Time = "2027-01-05T03:00:00", .Qty = 30, .UOM = 0}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WorkCentreID], [ShiftID], [CompletionDate], [ActualQty], [UOMID], [IsReversed], [ReverseCompletionID]) VALUES (8, @ProductID, 4, @ShiftID, @Time, @Qty, @UOM, 0, 0)",
+                                                           New Hashtable From {{"@ProductID", lPaint}, {"@ShiftID", lNightID}, {"@Time", oCompletion.Time}, {"@Qty", oCompletion.Qty}, {"@UOM", oCompletion.UOM}}))
+        Next
+
+        Dim dtShifts As DataTable = clsBatchCardCompletion.GetBatchCardCompletionsByShift(8, True, False, typConnection).Tables(0)
+
+        Assert.Equal(1, dtShifts.Rows.Count)
+        Assert.Equal(70D, CDec(dtShifts.Rows(0)("CompletedQty")))
+        Assert.Equal(#1/4/2027 10:00:00 PM#, CDate(dtShifts.Rows(0)("MinShiftStartDate")))
+        ' A night shift reports on the day after it starts.
+        Assert.Equal(#1/5/2027#, CDate(dtShifts.Rows(0)("ShiftReportingDate")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
