@@ -240,4 +240,30 @@ Public Class ManufacturingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub FormulaIsReadWithItsLinesAtTheirCurrentCost()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lRaw1 As Long = SeedProduct(typConnection, "RAW1")
+        Dim lRaw2 As Long = SeedProduct(typConnection, "RAW2")
+        For Each oCost In {New With {.ProductID = lRaw1, .Date = #1/1/2020#, .Cost = 1.5D}, New With {.ProductID = lRaw1, .Date = #1/1/2021#, .Cost = 1.75D}, New With {.ProductID = lRaw1, .Date = #1/1/2099#, .Cost = 9D}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @Date, @Cost)",
+                                                           New Hashtable From {{"@ProductID", oCost.ProductID}, {"@Date", oCost.Date}, {"@Cost", oCost.Cost}}))
+        Next
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lRaw1, .Quantity = 60})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .TopLevel = 1, .SortingPosition = 2, .ProductID = lRaw2, .Quantity = 40})
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+
+        Dim typRead As cls_FML_Formula = clsFormula.GetFML_Formula(typFormula.ID, typConnection)
+
+        Assert.Equal(2, typRead.FormulaLines.Count)
+        Dim typRaw1 As cls_FML_FormulaLine = typRead.FormulaLines.Single(Function(l) l.ProductID = lRaw1)
+        Assert.Equal(60D, CDec(typRaw1.Quantity))
+        Assert.Equal("RAW1", typRaw1._ProductCode)
+        ' The cost in force today: the 2021 one, not the one to come; none for a product without costs.
+        Assert.Equal(1.75D, typRaw1._UnitCost)
+        Assert.Equal(0D, typRead.FormulaLines.Single(Function(l) l.ProductID = lRaw2)._UnitCost)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

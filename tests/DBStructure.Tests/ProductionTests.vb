@@ -164,4 +164,34 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PickJobOfABatchCardIsNumberedAfterItAndPutsTheCardInProgress()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        Dim typJob As New cls_FML_BatchPickJob With {.BatchCardID = typCard.ID, .WarehouseID = 3, .PickDate = #1/6/2027#, .PickQty = 200, ._BatchNumber = typCard.BatchNumber}
+        typJob.PickJobLines.Add(New cls_FML_BatchPickJobLine With {.LineNumber = "1", .ProductID = lResin, .MixName = "Mix", .Quantity = 120, .SOHQuantity = 120, .NeededQty = 120, .NeededSOHQty = 120})
+        typJob.FinishedProducts.Add(New cls_FML_BatchPickJobFinProd With {.ProductID = lPaint, .PickQty = 200, .SOHPickQty = 200})
+
+        Assert.True(clsBatchPickJob.InsertFML_BatchPickJob(typJob, False, False, typConnection))
+
+        Dim typRead As cls_FML_BatchPickJob = clsBatchPickJob.GetFML_BatchPickJob(typJob.ID, typConnection)
+        Assert.StartsWith("B0001-", typRead.PickNumber)
+        Dim dtLines As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ProductID], [Quantity] FROM [FML_BatchPickJobLine] WHERE [BatchPickJobID] = " & typJob.ID).Tables(0)
+        Assert.Equal(1, dtLines.Rows.Count)
+        Assert.Equal(120.0, CDbl(dtLines.Rows(0)("Quantity")))
+        Assert.Equal(200.0, clsBatchPickJobFinProd.GetFML_BatchPickJobFinProd(" WHERE [BatchPickJobID] = " & typJob.ID, typConnection).PickQty)
+        Dim rowCard As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ActivePickJobID], [StatusID] FROM [FML_BatchCard] WHERE [ID] = " & typCard.ID).Tables(0).Rows(0)
+        Assert.Equal(typJob.ID, CLng(rowCard("ActivePickJobID")))
+        Assert.Equal(CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection)), CLng(rowCard("StatusID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

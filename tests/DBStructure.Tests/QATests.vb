@@ -222,6 +222,13 @@ Public Class QATests
         Assert.Equal(typAnswer.ID, CLng(dtLines.Rows(0)("PreTripAnswerID")))
         Assert.Equal(2L, CLng(dtLines.Rows(0)("GPSAnswerValue")))
         Assert.Equal(typAnswer.ID, clsWorkDiaryLine.GetTMS_WorkDiaryLine(" WHERE [WorkDiaryID] = " & typDiary.ID, typConnection, True).PreTripAnswerID)
+        ' Read back in the diary's time zone.
+        Dim typRead As cls_QA_Answer = clsQA_Answer.GetPreTripAnswers(New List(Of Long) From {typAnswer.ID}, typDiary.TimeZoneID, typConnection)(typAnswer.ID)
+        Assert.Equal(#2026-03-02 06:00#, typRead.AnswerTime)
+        Assert.Equal(3L, typRead.QuestionSetID)
+        Dim dtvLines As DataView = clsQA_AnswerLine.GetPreTripAnswerLines(typDiary.ID, typDiary.TimeZoneID, typConnection)
+        Assert.Equal(1, dtvLines.Count)
+        Assert.Equal(7L, CLng(dtvLines(0)("QuestionID")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
