@@ -113,6 +113,24 @@ Public Class OrderTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ForecastSalesOrderIsListedAmongItsCustomersForecasts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lForecastID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Forecast)
+        Dim lEnteredID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        Dim lForecastOrderID As Long = AddSalesOrder(typConnection, "SO000009", lForecastID)
+        AddSalesOrder(typConnection, "SO000010", lEnteredID)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [SalesOrder] SET [WarehouseID] = 3, [DestinationID] = 5", New Hashtable))
+
+        ' The forecast status found through eSalesOrdPhysicalStatus is the one the forecast list reads.
+        Dim lstForecasts As List(Of cls_SalesOrder) = clsSalesOrder.GetForecastSalesOrders("", typConnection, 12, 3, 5)
+
+        Assert.Equal(1, lstForecasts.Count)
+        Assert.Equal(lForecastOrderID, lstForecasts(0).ID)
+        Assert.Empty(clsSalesOrder.GetForecastSalesOrders("", typConnection, 12, 3, 5, lForecastOrderID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>A sundry purchase request of one line, its receiver at a new address.</summary>
     Private Shared Function NewSundryRequest() As cls_PurchaseRequest
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True,
@@ -283,5 +301,75 @@ Public Class OrderTests
         Assert.Equal(lEnteredID, clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).OperationalStatusID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+
+    <Fact>
+    Public Sub CancelledSalesOrderReleasesItsCommitmentAndItsVouchers()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
+        Dim lStockID As Long = AddStockRow(typConnection)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim lCancelledID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Cancelled)
+        For Each eStatus In {eSalesOrdFinancialStatus.NonInvoiced, eSalesOrdFinancialStatus.Cancelled}
+            TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eStatus.ToString(), CInt(eStatus))
+        Next
+        Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
+        Dim typFinancialStatuses As New clsSalesOrderFinancialStatusVariables(typConnection)
+        typOrder.FinancialStatusID = clsSalesOrderFinancialStatusVariables.GetStatusID(eSalesOrdFinancialStatus.NonInvoiced, typConnection)
+        ' A voucher sold on the order's line.
+        Dim typVoucher As New cls_Vouchers With {.VoucherNo = "V200", .VoucherValue = 30, .IssueDate = New Date(2026, 7, 1), .ExpiryDate = New Date(2027, 7, 1)}
+        Assert.True(clsVouchers.InsertVouchers(typVoucher, typConnection))
+        typOrder.SalesOrderLines(0).VoucherID = typVoucher.ID
+        Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+        Assert.True(clsVouchers.ActivateVoucher(typVoucher.ID, typOrder, False, typConnection))
+
+        Assert.True(clsSalesOrder.CancelSalesOrder(typOrder.ID, typConnection))
+
+        Assert.Equal(lCancelledID, clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).OperationalStatusID)
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWH] WHERE [ID] = " & lStockID).Tables(0).Rows(0)(0)))
+        Assert.Equal(DBConnector.YesNoType.No, clsVouchers.GetVouchers(typVoucher.ID, typConnection).Active)
+        Assert.Equal(-30, clsVoucherTxn.GetVoucherTxn(" WHERE [VoucherID] = " & typVoucher.ID & " AND [TxnType] = " & CInt(eVoucherTxnType.Cancelled), typConnection).TxnValue, 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledPurchaseRequestAndItsLinesTakeTheCancelledStatus()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
+        Dim typRequest As cls_PurchaseRequest = NewSundryRequest()
+        typRequest.StatusID = clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
+        Assert.Equal("PR000001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+
+        Assert.True(clsPurchaseRequest.CancelPurchaseRequest(typRequest.ID, typConnection))
+
+        Dim lCancelledID As Long = CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID))
+        Assert.Equal(lCancelledID, clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection).StatusID)
+        Assert.Equal(clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID),
+                     typConnection.dbcConnector.GetDataSet("SELECT [LineStatusID] FROM [PurchaseRequestLine]").Tables(0).Rows(0)(0).ToString())
+        ' A cancelled request is not cancelled again.
+        Assert.False(clsPurchaseRequest.CancelPurchaseRequest(typRequest.ID, typConnection))
+        Assert.Contains("CancelPurchaseRequest_1", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManualPriceChangeOnASavedOrderIsAudited()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
+        AddStockRow(typConnection)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
+        Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+
+        Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrderDetail(typOrder.ID, typConnection)
+        typRead.SalesOrderLines(0).ManualPrice = DBConnector.YesNoType.Yes
+        typRead.SalesOrderLines(0).UnitPrice = 2.2
+        Assert.True(clsSalesOrder.UpdateSalesOrder(typRead, False, False, False, False, typConnection))
+
+        Dim typAudit As cls_SalesOrderLineAudit = clsSalesOrderLineAudit.GetSalesOrderLineAudit(" WHERE [OrderLineID] = " & typRead.SalesOrderLines(0).ID, typConnection)
+        Assert.Equal(2.5, typAudit.PreviousPrice, 2)
+        Assert.Equal(2.2, typAudit.NewPrice, 2)
+        Assert.Equal(2.2, CDbl(typConnection.dbcConnector.GetDataSet("SELECT [UnitPrice] FROM [SalesOrderLine]").Tables(0).Rows(0)(0)), 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 
 End Class
