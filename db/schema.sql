@@ -9095,6 +9095,10 @@ INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES
 GO
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'DEFAULT_METHOD', 'The costs a cost update takes by default')
 GO
+-- MFG pick job statuses (clsPickJobStatusVar, MFG_PICK_JOB_STATUS): NumField1 holds eBatchPickJobStatus.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MFG_PICK_JOB_STATUS', 'PICKGEN', 'Pick generated', 1),
+    ('MFG_PICK_JOB_STATUS', 'ISSUED', 'Issued', 2), ('MFG_PICK_JOB_STATUS', 'COMPLETED', 'Completed', 3)
+GO
 -- The kinds of procedure line (clsProcedureLineTypeVar): NumField1 holds eProcedureLineType.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PROCEDURE_LINE_TYPE', 'PROD', 'Product', 1),
     ('PROCEDURE_LINE_TYPE', 'STD', 'Standard comment', 2), ('PROCEDURE_LINE_TYPE', 'FREE', 'Free comment', 3)

@@ -155,4 +155,29 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PickJobOfAnMfgJobIsNumberedAfterItAndReadWithItsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Dim typPick As New cls_MFG_PickJob With {.JobID = typJob.ID, ._JobNumber = typJob.JobNumber, .WarehouseID = 3, .PickDate = #3/2/2027#, .PickQty = 10,
+                                              .StatusID = CLng(clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection))}
+        typPick.PickJobLines.Add(New cls_MFG_PickJobLine With {.LineNumber = "1", .ProductID = lTube, .Quantity = 40, .SOHQuantity = 40})
+        Dim clsPick As New clsPickJob(typConnection)
+
+        Assert.True(clsPick.InsertMFG_PickJob(typPick, False, False, typConnection))
+
+        Dim typRead As cls_MFG_PickJob = clsPick.GetMFG_PickJob(typPick.ID)
+        Assert.StartsWith("JOB-1-", typRead.PickNumber)
+        Assert.True(clsPickJobLine.PopulatePickJobLines(typRead, typConnection))
+        Assert.Equal(1, typRead.PickJobLines.Count)
+        Assert.Equal(40.0, typRead.PickJobLines(0).Quantity)
+        Assert.Equal("TUBE", typRead.PickJobLines(0)._ProductCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -145,4 +145,22 @@ Public Class PlanningTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SubBatchIsDueWhenItsParentIsScheduledToStart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_MasterBatch] ([BatchNumber], [ScheduleDueDate]) VALUES ('M0001', '2027-01-20T00:00:00')"))
+        Dim lMasterID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCard] ([BatchNumber], [MasterBatchID], [ScheduledDate]) VALUES ('B0001', @MasterID, '2027-01-11T08:00:00')", New Hashtable From {{"@MasterID", lMasterID}}))
+        Dim lParentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCard] ([BatchNumber], [MasterBatchID], [ParentBatchCardID], [TopMostBatchCardID]) VALUES ('B0002', @MasterID, @ParentID, @ParentID)",
+                                New Hashtable From {{"@MasterID", lMasterID}, {"@ParentID", lParentID}}))
+        Dim lChildID As Long = dbc.Identity
+
+        Assert.True(clsBatchCardPlan.UpdateBatchCardWithEstimatedDueDate(typConnection, lParentID))
+
+        Assert.Equal(#1/11/2027 8:00:00 AM#, CDate(dbc.GetDataSet("SELECT [EstDueDate] FROM [FML_BatchCard] WHERE [ID] = " & lChildID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
