@@ -9,7 +9,10 @@ Public Class MasterBatchTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>A master batch of 300 PAINT in two batch cards of 200 and 100, numbered M0001 and B0001.., entered; sets lResin.</summary>
+    ''' <summary>
+    ''' A master batch of 300 PAINT in two batch cards of 200 and 100, numbered M0001 and B0001..,
+    ''' entered, made by the PAINT formula's procedure on work centre MIX1; sets lResin.
+    ''' </summary>
     Private Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long) As cls_FML_MasterBatch
         TestDatabase.AddAutoNumber(typConnection, "MASTER_BATCH", "FML_MasterBatch", "BatchNumber", "M")
         TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
@@ -17,11 +20,20 @@ Public Class MasterBatchTests
         lResin = SeedProduct(typConnection, "RESIN")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
         Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+        Dim typProcedure As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2}
+        Assert.True(clsProcedure.InsertFML_Procedure(typProcedure, typConnection))
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        Dim typFMWorkCentre As New cls_FML_FMWorkCentre With {.FormulaID = typFormula.ID, .WorkCentreID = typCentre.ID, .IsDefault = YesNoType.Yes}
+        Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(typFMWorkCentre, typConnection))
         Dim typMaster As New cls_FML_MasterBatch With {.ProductID = lPaint, .Quantity = 300, .ScheduleStartDate = #2/1/2027#, .ScheduleDueDate = #2/5/2027#, .Notes = "For the spring range",
                                                        .StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Entered, ManageParameters.ReturnTypes.NumField1)}
         Dim arrCards As New List(Of cls_FML_BatchCard)
         For Each decQuantity As Decimal In {200D, 100D}
-            Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = decQuantity, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #2/1/2027#, .EnteredDate = #1/20/2027#}
+            Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = decQuantity, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #2/1/2027#, .EnteredDate = #1/20/2027#,
+                                                       .FormulaID = typFormula.ID, .ProcedureID = typProcedure.ID, .FMWorkCentreID = typFMWorkCentre.ID}
             typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = decQuantity / 2, .MixName = "Mix", ._SOHConvQty = 1}}
             typCard.BatchProcLines = {}
             arrCards.Add(typCard)
@@ -72,6 +84,25 @@ Public Class MasterBatchTests
         Assert.Equal(typRead.BatchLines.Select(Function(c) c.ID).OrderBy(Function(l) l).ToArray, sIDs.Split(","c).Select(Function(s) CLng(s)).OrderBy(Function(l) l).ToArray)
         Assert.False(typRead._HasChildren)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledMasterBatchCancelsItsCardsAndReleasesTheirMaterials()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = NewMasterBatch(typConnection, lResin)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+
+        Assert.True(clsMasterBatch.CancelMasterBatch(typMaster.ID, 0, typConnection, False))
+
+        Dim typRead As cls_FML_MasterBatch = clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection, True)
+        Assert.Equal(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Cancelled, ManageParameters.ReturnTypes.NumField1), typRead.StatusID)
+        Dim lCancelledID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection))
+        Assert.All(typRead.BatchLines, Sub(c) Assert.Equal(lCancelledID, c.StatusID))
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)(0)))
+        ' A cancelled master batch cannot be cancelled again.
+        Assert.False(clsMasterBatch.CancelMasterBatch(typMaster.ID, 0, typConnection, False))
+        Assert.Equal("clsMasterBatch_4", typConnection.chlHandler.GetMessageHistory().Split({" "c}, 3).Last.Trim)
     End Sub
 
 End Class
