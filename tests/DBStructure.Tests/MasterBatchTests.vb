@@ -13,7 +13,7 @@ Public Class MasterBatchTests
     ''' A master batch of 300 PAINT in two batch cards of 200 and 100, numbered M0001 and B0001..,
     ''' entered, made by the PAINT formula's procedure on work centre MIX1; sets lResin.
     ''' </summary>
-    Private Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long) As cls_FML_MasterBatch
+    Private Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long, Optional lShiftID As Long = 0) As cls_FML_MasterBatch
         TestDatabase.AddAutoNumber(typConnection, "MASTER_BATCH", "FML_MasterBatch", "BatchNumber", "M")
         TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
@@ -23,8 +23,10 @@ Public Class MasterBatchTests
         Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
         Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
         Dim typProcedure As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2}
+        typProcedure.ProcedureFinProducts.Add(New cls_FML_ProcedureFinProduct With {.ProductID = lPaint, .UnitsPerHour = 100, .UnitsPerShift = 800, .NumberOfPersons = 1})
         Assert.True(clsProcedure.InsertFML_Procedure(typProcedure, typConnection))
         Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        If lShiftID > 0 Then typCentre.PreferredShifts.Add(New cls_MFG_WorkCentreShift With {.ShiftID = lShiftID, .Preference = 1})
         Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
         Dim typFMWorkCentre As New cls_FML_FMWorkCentre With {.FormulaID = typFormula.ID, .WorkCentreID = typCentre.ID, .IsDefault = YesNoType.Yes}
         Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(typFMWorkCentre, typConnection))
@@ -103,6 +105,32 @@ Public Class MasterBatchTests
         ' A cancelled master batch cannot be cancelled again.
         Assert.False(clsMasterBatch.CancelMasterBatch(typMaster.ID, 0, typConnection, False))
         Assert.Equal("clsMasterBatch_4", typConnection.chlHandler.GetMessageHistory().Split({" "c}, 3).Last.Trim)
+    End Sub
+
+    <Fact>
+    Public Sub MasterBatchIsScheduledOntoItsWorkCentresShifts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typShift As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 8:00:00 AM#, .EndTime = #1/1/1900 4:30:00 PM#, .BreakMinutes = 30, .Active = YesNoType.Yes,
+            .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typShift, typConnection))
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = NewMasterBatch(typConnection, lResin, typConnection.dbcConnector.Identity)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        Dim typPlanner As New clsMasterBatchPlanning(eBatchSchedulingContents.MasterBatchLevel, typConnection)
+        typPlanner.MasterBatchID = typMaster.ID
+        typPlanner.ScheduleType = eBatchSchedulingType.PlanOverManyDaysLeaveCurrent
+        typPlanner.DatePossibleStart = #2/1/2027#
+
+        Assert.True(typPlanner.AllocateMasterBatchSchedule(typConnection))
+
+        ' 300 at 100 an hour: three hours on Monday's shift, from 8:00.
+        Dim dtPlans As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [BatchCardID], [BatchDateTime], [DurationHours], [Quantity] FROM [FML_BatchCardPlan] ORDER BY [BatchDateTime]").Tables(0)
+        Assert.Equal(2, dtPlans.Rows.Count)
+        Assert.Equal(300.0, dtPlans.Rows.Cast(Of DataRow).Sum(Function(r) CDbl(r("Quantity"))), 3)
+        Assert.Equal(3.0, dtPlans.Rows.Cast(Of DataRow).Sum(Function(r) CDbl(r("DurationHours"))), 3)
+        Assert.Equal(#2/1/2027 8:00:00 AM#, CDate(dtPlans.Rows(0)("BatchDateTime")))
+        Assert.Equal(#2/1/2027 8:00:00 AM#, clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection).ScheduleStartDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
