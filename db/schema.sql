@@ -10283,22 +10283,6 @@ BEGIN
                                ORDER BY [Active] DESC, [ID]), 1)
 END
 GO
--- shared with transport: a UTC date and time in a time zone's local time (dbo.ConvertFromUTCDate(date, TimeZoneID,
--- Offset, DSTUsedFlag), clsQA_Answer, clsPreTripAnswerLine, clsWorkDiaryLine): the zone's offset in hours, one hour
--- more when the zone uses daylight saving and a [TimeZoneDSTDate] period of the zone holds the date, as
--- clsTimeZone.GetOffset reckons it.
-CREATE FUNCTION dbo.ConvertFromUTCDate (@UTCDate DATETIME, @TimeZoneID INT, @Offset FLOAT, @DSTUsedFlag INT)
-RETURNS DATETIME
-AS
-BEGIN
-    RETURN DATEADD(minute, CAST(ROUND((@Offset
-               + CASE WHEN @DSTUsedFlag = 1 AND EXISTS (SELECT 1 FROM [TimeZoneDSTDate]
-                                                        WHERE [TimeZoneID] = @TimeZoneID
-                                                          AND [StartDate] <= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate)
-                                                          AND [EndDate] >= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate))
-                      THEN 1 ELSE 0 END) * 60, 0) AS INT), @UTCDate)
-END
-GO
 -- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
 -- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
 -- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
