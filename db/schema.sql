@@ -9947,6 +9947,184 @@ VALUES ('grdStockPutawayBatchBin',
 GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
+-- Sales order bulk slips: the codes (@UseCode 1) or descriptions of a slip's delivery runs in one line, joined with ', '.
+CREATE FUNCTION [dbo].[ConcatSalesBulkDelivRuns] (@SalesOrderBulkSlipID INT, @UseCode INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    DECLARE @Runs NVARCHAR(MAX)
+    SELECT @Runs = COALESCE(@Runs + ', ', '') + CASE WHEN @UseCode = 1 THEN ISNULL(DeliveryRun.Code, '') ELSE ISNULL(DeliveryRun.Description, '') END
+    FROM SalesOrderBulkSlipDelivRun
+    INNER JOIN DeliveryRun ON DeliveryRun.ID = SalesOrderBulkSlipDelivRun.DeliveryRunID
+    WHERE SalesOrderBulkSlipDelivRun.SalesOrderBulkSlipID = @SalesOrderBulkSlipID
+    RETURN ISNULL(@Runs, '')
+END
+GO
+-- Sales orders (shared with transport): the consignment numbers of an order's lines, each once, joined with ', ' (SalesOrder.ConsignmentReference).
+CREATE FUNCTION [dbo].[ConcatSalesOrderCons] (@SalesOrderID INT)
+RETURNS NVARCHAR(255)
+AS
+BEGIN
+    DECLARE @Cons NVARCHAR(MAX)
+    SELECT @Cons = COALESCE(@Cons + ', ', '') + Cons.Consignment_Number
+    FROM (SELECT DISTINCT TMS_Consignment.Consignment_Number
+          FROM SalesOrderLine
+          INNER JOIN TMS_Consignment ON TMS_Consignment.ID = SalesOrderLine.ConsignmentID
+          WHERE SalesOrderLine.SalesOrderID = @SalesOrderID AND SalesOrderLine.ConsignmentID > 0 AND TMS_Consignment.Consignment_Number IS NOT NULL) AS Cons
+    RETURN ISNULL(@Cons, '')
+END
+GO
+-- Products (shared with warehouse): a product's shelf life in days, its ShelfLifeInterval counted in the INTERVAL row's unit
+-- (NumField1 an EnumIntervalType: day 1, week 7, month 30, year 365 days); 0 when it has none.
+CREATE FUNCTION [dbo].[GetProductShelfLifeDays] (@ProductID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @Days INT
+    SELECT @Days = Product.ShelfLifeInterval * CASE P_Interval.NumField1 WHEN 1 THEN 1 WHEN 2 THEN 7 WHEN 3 THEN 30 WHEN 4 THEN 365 ELSE 0 END
+    FROM Product
+    LEFT JOIN Param AS P_Interval ON P_Interval.ID = Product.ShelfLifeIntervalID
+    WHERE Product.ID = @ProductID
+    RETURN ISNULL(@Days, 0)
+END
+GO
+-- Pick bins (shared with warehouse): the stock of a product in a warehouse that a pick on @PickDate may take, one row a bin
+-- batch (ID the WMS_ProdWHBatchBin row): its loose stock with PackageID 0, and each undespatched package in the bin with its
+-- own PackageID and quantity; rows with no stock are left out. @PrincipalID -1 takes every principal's stock, @SerialBatchID 0
+-- every batch. BarredFlag and AccessRating come from the bin's access rating (BIN_ACCESS: FlagField1, NumField1); PickRating
+-- puts pick faces first, then stock that covers @Quantity alone. ShelfLifeRemainingPerc is the use-by date's share of the
+-- product's shelf life left on @PickDate, worked out when asked (@CalcShelfLifePerc 1) or when @MinShelfLifePerc keeps
+-- out stock below it (stock with no use-by date or no shelf life stays).
+CREATE FUNCTION [dbo].[GetPickBins] (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @Quantity DECIMAL(18,6),
+    @SerialBatchID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Stock.ID, Stock.ProductID, Stock.PrincipalID, Stock.WarehouseID, Stock.BinLocationID, Stock.PackageID, Stock.PalletNo,
+        Stock.Serial_Batch, Stock.GradeID, Stock.SOHQty, Stock.ReservedQty, Stock.UseByDate, Stock.MfgDate, Stock.LastReceiptDate,
+        Stock.ProdWHBatchID, Stock.BarredFlag, Stock.AccessRating,
+        Stock.PickfaceFlag * 2 + CASE WHEN Stock.SOHQty - Stock.ReservedQty >= @Quantity THEN 1 ELSE 0 END AS PickRating,
+        Stock.ProductShelfLifeInDays,
+        CASE WHEN (@CalcShelfLifePerc = 1 OR @MinShelfLifePerc > 0) AND Stock.UseByDate IS NOT NULL AND Stock.ProductShelfLifeInDays > 0
+             THEN CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) ELSE 0 END AS ShelfLifeRemainingPerc
+    FROM (
+        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
+            0 AS PackageID, '' AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
+            BatchBin.SOHQty - ISNULL((SELECT SUM(WMS_PackageLine.Quantity) FROM WMS_PackageLine
+                INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID
+                WHERE WMS_Package.IsDespatched = 0 AND WMS_Package.WarehouseID = BatchBin.WarehouseID
+                AND WMS_Package.BinLocationID = BatchBin.BinLocationID AND WMS_PackageLine.ProductID = BatchBin.ProductID
+                AND ISNULL(WMS_PackageLine.SerialBatch, '') = BatchBin.Serial_Batch AND WMS_PackageLine.GradeID = BatchBin.GradeID), 0) AS SOHQty,
+            BatchBin.ReservedQty, BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
+            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
+                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
+                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
+            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
+            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
+        FROM WMS_ProdWHBatchBin AS BatchBin
+        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
+        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
+        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
+        UNION ALL
+        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
+            WMS_Package.ID AS PackageID, ISNULL(WMS_Package.PalletNo, '') AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
+            WMS_PackageLine.Quantity AS SOHQty, CASE WHEN WMS_Package.IsReserved = 1 THEN WMS_PackageLine.Quantity ELSE 0 END AS ReservedQty,
+            BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
+            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
+                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
+                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
+            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
+            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
+        FROM WMS_PackageLine
+        INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID AND WMS_Package.IsDespatched = 0
+        INNER JOIN WMS_ProdWHBatchBin AS BatchBin ON BatchBin.WarehouseID = WMS_Package.WarehouseID AND BatchBin.BinLocationID = WMS_Package.BinLocationID
+            AND BatchBin.ProductID = WMS_PackageLine.ProductID AND BatchBin.Serial_Batch = ISNULL(WMS_PackageLine.SerialBatch, '') AND BatchBin.GradeID = WMS_PackageLine.GradeID
+        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
+        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
+        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
+    ) AS Stock
+    WHERE Stock.SOHQty <> 0
+    AND (@SerialBatchID = 0 OR Stock.ProdWHBatchID = @SerialBatchID)
+    AND (@MinShelfLifePerc = 0 OR Stock.UseByDate IS NULL OR Stock.ProductShelfLifeInDays = 0
+         OR CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) >= @MinShelfLifePerc)
+)
+GO
+-- Sales orders: prices each line of an order again from its quantity (shipped with @UseShippedQty 1, else ordered), unit price,
+-- discount and tax rate, as clsSalesOrder.CalculateOrderLine does, and sums the lines and extra charges into the order's totals.
+CREATE PROCEDURE [dbo].[PDA_UpdateSalesOrderPriceDetails] @SalesOrderID INT, @UseShippedQty INT = 1
+AS
+BEGIN
+    UPDATE SalesOrderLine
+    SET LineExtension = ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2)
+        - ROUND(ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2) * DiscPercentage / 100, 2),
+        DiscountAmount = ROUND(ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2) * DiscPercentage / 100, 2)
+    WHERE SalesOrderID = @SalesOrderID
+    UPDATE SalesOrderLine
+    SET Tax = ROUND(LineExtension * TaxRate / 100, 2),
+        LineTotal = LineExtension + ROUND(LineExtension * TaxRate / 100, 2)
+    WHERE SalesOrderID = @SalesOrderID
+    UPDATE SalesOrder
+    SET SubTotal = ISNULL((SELECT SUM(SalesOrderLine.LineExtension) FROM SalesOrderLine WHERE SalesOrderLine.SalesOrderID = @SalesOrderID), 0),
+        TotalExtraCharges = ISNULL((SELECT SUM(SalesOrderExtraCharge.ChargeTotal) FROM SalesOrderExtraCharge WHERE SalesOrderExtraCharge.SalesOrderID = @SalesOrderID), 0),
+        Tax = ISNULL((SELECT SUM(SalesOrderLine.Tax) FROM SalesOrderLine WHERE SalesOrderLine.SalesOrderID = @SalesOrderID), 0)
+            + ISNULL((SELECT SUM(SalesOrderExtraCharge.Tax) FROM SalesOrderExtraCharge WHERE SalesOrderExtraCharge.SalesOrderID = @SalesOrderID), 0)
+    WHERE ID = @SalesOrderID
+    UPDATE SalesOrder
+    SET TotalAmount = SubTotal + Tax + TotalExtraCharges
+    WHERE ID = @SalesOrderID
+END
+GO
+-- Sales orders: a despatched order whose destination is one of the company's warehouses (WMS_Warehouse.SenderReceiverID) gets,
+-- once, a stock-transfer purchase order into that warehouse (PURCHASE_ORDER_TYPE 3, status Entered) that carries its number,
+-- SalesOrderID, instructions and notes, from the selling warehouse and for the customer's principal, with a line for each shipped
+-- line at its price; the lines go on order in the receiving warehouse. Credit notes and orders to other destinations get none.
+CREATE PROCEDURE [dbo].[CreateReplenishPurchaseOrder] @SalesOrderID INT
+AS
+BEGIN
+    DECLARE @WarehouseID INT
+    DECLARE @PrincipalID INT
+    DECLARE @PurchaseOrderID INT
+    SELECT @WarehouseID = WMS_Warehouse.ID,
+        @PrincipalID = ISNULL((SELECT MIN(WMS_Principal.ID) FROM WMS_Principal WHERE WMS_Principal.CustomerID = SalesOrder.CustomerID AND SalesOrder.CustomerID > 0), 0)
+    FROM SalesOrder
+    INNER JOIN WMS_Warehouse ON WMS_Warehouse.SenderReceiverID = SalesOrder.DestinationID
+    WHERE SalesOrder.ID = @SalesOrderID AND SalesOrder.DestinationID > 0 AND SalesOrder.IsCreditNote = 0
+    IF @WarehouseID IS NULL RETURN
+    IF EXISTS (SELECT ID FROM PurchaseOrder WHERE SalesOrderID = @SalesOrderID) RETURN
+    IF NOT EXISTS (SELECT ID FROM SalesOrderLine WHERE SalesOrderID = @SalesOrderID AND QtyShipped > 0) RETURN
+    INSERT INTO PurchaseOrder (OrderNo, BackOrderNo, PrincipalID, SupplierSenderReceiverID, WarehouseID, OrderDate, DateWanted, DateCreated,
+        LastUpdated, Reference, OrderTypeID, StatusID, SalesOrderID, Instructions, OrderNotes, ExpectedCartons, CurrencyID, BuyExchangeRate, BuyExchangeRateOrig)
+    SELECT SalesOrder.OrderNo, SalesOrder.BackOrderNo, @PrincipalID,
+        ISNULL((SELECT Seller.SenderReceiverID FROM WMS_Warehouse AS Seller WHERE Seller.ID = SalesOrder.WarehouseID), 0), @WarehouseID,
+        GETDATE(), GETDATE(), GETDATE(), GETDATE(), SalesOrder.OrderNo,
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_TYPE' AND NumField1 = 3), 0),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0),
+        SalesOrder.ID, SalesOrder.Instructions, SalesOrder.Notes, SalesOrder.TotalCartons, SalesOrder.CurrencyID, 1, 1
+    FROM SalesOrder
+    WHERE SalesOrder.ID = @SalesOrderID
+    SET @PurchaseOrderID = @@IDENTITY
+    INSERT INTO PurchaseOrderLine (PurchaseOrderID, ProductID, ProductUOMID, QtyOrdered, SOHQtyOrdered, QtyBackOrder, UnitCost, OrigUnitCost,
+        LocalUnitCost, LineExtendedCost, LocalExtendedCost, TaxID, Tax, LineTotal, SalesOrderID, OriginalDate)
+    SELECT @PurchaseOrderID, ProductID, ProductUOMID, QtyShipped, SOHQtyShipped, QtyShipped, UnitPrice, UnitPrice,
+        UnitPrice, LineExtension, LineExtension, TaxID, Tax, LineTotal, SalesOrderID, GETDATE()
+    FROM SalesOrderLine
+    WHERE SalesOrderID = @SalesOrderID AND QtyShipped > 0
+    ORDER BY ID
+    UPDATE PurchaseOrder
+    SET SubTotal = ISNULL((SELECT SUM(LineExtendedCost) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0),
+        Tax = ISNULL((SELECT SUM(PurchaseOrderLine.Tax) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0),
+        TotalAmount = ISNULL((SELECT SUM(LineTotal) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0)
+    WHERE ID = @PurchaseOrderID
+    UPDATE PurchaseOrder
+    SET LocalSubTotal = SubTotal, LocalTax = Tax, LocalTotalAmount = TotalAmount
+    WHERE ID = @PurchaseOrderID
+    UPDATE WMS_ProdWH
+    SET OnOrderQty = OnOrderQty + ISNULL((SELECT SUM(PurchaseOrderLine.SOHQtyOrdered) FROM PurchaseOrderLine
+                                          WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID AND PurchaseOrderLine.ProductID = WMS_ProdWH.ProductID), 0)
+    WHERE WMS_ProdWH.WarehouseID = @WarehouseID AND WMS_ProdWH.PrincipalID = @PrincipalID
+    AND WMS_ProdWH.ProductID IN (SELECT ProductID FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID)
+END
+GO
 -- POS: the activity log of the tills (POSActivityID an EnumPOSActivityLog), the screens' controls (click functions,
 -- functions, grids, images, labels, text boxes, tree lists, each on a POSGroup), products and their groups, parked
 -- sales and the terminal groups.
@@ -10475,6 +10653,7 @@ CREATE TABLE [SalesOrderBulkSlip] (
     [SlipNumber] NVARCHAR(255) NULL,
     [DateCreated] DATETIME NULL,
     [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
     [CustomerID] INT NOT NULL DEFAULT 0,
     [DateWanted] DATETIME NULL,
     [WarehouseID] INT NOT NULL DEFAULT 0,
@@ -10849,6 +11028,12 @@ GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditExtraCharge', 'SELECT [PurchaseCreditExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseCreditExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseCreditExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditExtraCharges].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditExtraCharges].[ChargePriority], [PurchaseCreditExtraCharges].[ID]', '', 'Purchase credit extra charges')
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderExtraCharges', 'SELECT [PurchaseOrderExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseOrderExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseOrderExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseOrderExtraCharges].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderExtraCharges].[ChargePriority], [PurchaseOrderExtraCharges].[ID]', '', 'Purchase order extra charges')
+GO
+-- Bulk pick slips: the lines of the orders about to go on a slip (%SalesOrderIDs%, %CustomerOrderIDs%) whose product the
+-- orders together need more of, in stock units, than the warehouse (and, for customer orders, the principal) has free to pick.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdSalesPickPrompt', 'SELECT [SalesOrder].[ID] AS [SalesOrderID], [SalesOrder].[OrderNo], [SalesOrder].[BackOrderNo], [SalesOrderLine].[ID] AS [SalesOrderLineID], [SalesOrderLine].[LineNumber], [SalesOrderLine].[ProductID], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc], [SalesOrderLine].[WarehouseID], [SalesOrderLine].[SOHQtyOrdered] AS [SOHQtyRequired], [Needed].[TotalSOHQtyRequired], ISNULL([Stock].[SOHQty], 0) - ISNULL([Stock].[ReservedQty], 0) AS [SOHQtyAvailable] FROM [SalesOrderLine] INNER JOIN [SalesOrder] ON [SalesOrder].[ID] = [SalesOrderLine].[SalesOrderID] INNER JOIN (SELECT [ProductID], [WarehouseID], SUM([SOHQtyOrdered]) AS [TotalSOHQtyRequired] FROM [SalesOrderLine] WHERE [SalesOrderID] IN (%SalesOrderIDs%) GROUP BY [ProductID], [WarehouseID]) AS [Needed] ON [Needed].[ProductID] = [SalesOrderLine].[ProductID] AND [Needed].[WarehouseID] = [SalesOrderLine].[WarehouseID] LEFT JOIN (SELECT [ProductID], [WarehouseID], SUM([SOHQty]) AS [SOHQty], SUM([ReservedQty]) AS [ReservedQty] FROM [WMS_ProdWH] GROUP BY [ProductID], [WarehouseID]) AS [Stock] ON [Stock].[ProductID] = [SalesOrderLine].[ProductID] AND [Stock].[WarehouseID] = [SalesOrderLine].[WarehouseID] INNER JOIN [Product] ON [Product].[ID] = [SalesOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% WHERE [SalesOrderLine].[SalesOrderID] IN (%SalesOrderIDs%) AND [Product].[NonInventoryItem] = 0 AND [Needed].[TotalSOHQtyRequired] > ISNULL([Stock].[SOHQty], 0) - ISNULL([Stock].[ReservedQty], 0) ORDER BY [SalesOrder].[OrderNo], [SalesOrder].[BackOrderNo], [SalesOrderLine].[ID]', '', 'Orders short of stock')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdCustmerOrderPickPrompt', 'SELECT [CustomerOrder].[ID] AS [CustomerOrderID], [CustomerOrder].[OrderNo], [CustomerOrder].[BackOrderNo], [CustomerOrderLine].[ID] AS [CustomerOrderLineID], [CustomerOrderLine].[LineNumber], [CustomerOrderLine].[ProductID], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc], [CustomerOrder].[WarehouseID], [CustomerOrderLine].[SOHQuantity] AS [SOHQtyRequired], [Needed].[TotalSOHQtyRequired], ISNULL([WMS_ProdWH].[SOHQty], 0) - ISNULL([WMS_ProdWH].[ReservedQty], 0) AS [SOHQtyAvailable] FROM [CustomerOrderLine] INNER JOIN [CustomerOrder] ON [CustomerOrder].[ID] = [CustomerOrderLine].[CustomerOrderID] INNER JOIN (SELECT [CustomerOrderLine].[ProductID], [CustomerOrder].[WarehouseID], [CustomerOrder].[PrincipalID], SUM([CustomerOrderLine].[SOHQuantity]) AS [TotalSOHQtyRequired] FROM [CustomerOrderLine] INNER JOIN [CustomerOrder] ON [CustomerOrder].[ID] = [CustomerOrderLine].[CustomerOrderID] WHERE [CustomerOrderLine].[CustomerOrderID] IN (%CustomerOrderIDs%) GROUP BY [CustomerOrderLine].[ProductID], [CustomerOrder].[WarehouseID], [CustomerOrder].[PrincipalID]) AS [Needed] ON [Needed].[ProductID] = [CustomerOrderLine].[ProductID] AND [Needed].[WarehouseID] = [CustomerOrder].[WarehouseID] AND [Needed].[PrincipalID] = [CustomerOrder].[PrincipalID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[ProductID] = [CustomerOrderLine].[ProductID] AND [WMS_ProdWH].[WarehouseID] = [CustomerOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [CustomerOrder].[PrincipalID] INNER JOIN [Product] ON [Product].[ID] = [CustomerOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% WHERE [CustomerOrderLine].[CustomerOrderID] IN (%CustomerOrderIDs%) AND [Product].[NonInventoryItem] = 0 AND [Needed].[TotalSOHQtyRequired] > ISNULL([WMS_ProdWH].[SOHQty], 0) - ISNULL([WMS_ProdWH].[ReservedQty], 0) ORDER BY [CustomerOrder].[OrderNo], [CustomerOrder].[BackOrderNo], [CustomerOrderLine].[ID]', '', 'Orders short of stock')
 GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)

@@ -1,0 +1,87 @@
+''' <summary>Bulk pick slips of sales and customer orders, and the orders short of stock for one, on the stand-in database.</summary>
+Public Class BulkSlipTests
+
+    ''' <summary>Runs SQL with parameters and returns the new row's ID.</summary>
+    Private Shared Function Insert(ByVal typConnection As clsConnectionVars, ByVal sSQL As String, ByVal hshParameters As Hashtable) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, hshParameters), typConnection.dbcConnector.GetErrorException()?.Message)
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A product with decFree stock units free to pick (SOH less reserved) in warehouse 4 for principal 0; returns its ID.</summary>
+    Private Shared Function AddStockedProduct(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal decSOH As Decimal, ByVal decReserved As Decimal) As Long
+        Dim lProductID As Long = Insert(typConnection, "INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}})
+        Insert(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty], [ReservedQty]) VALUES (0, @ProductID, 4, @SOH, @Reserved)",
+               New Hashtable From {{"@ProductID", lProductID}, {"@SOH", decSOH}, {"@Reserved", decReserved}})
+        Return lProductID
+    End Function
+
+    <Fact>
+    Public Sub SalesOrderBulkSlipIsNumberedWithItsDeliveryRunsAndItsOrdersShortOfStockAreFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
+        Dim typSlip As New cls_SalesOrderBulkSlip With {.DateCreated = New Date(2026, 8, 3), .WarehouseID = 4, .DateWanted = New Date(2026, 8, 4)}
+        For Each sRun As String In {"NORTH", "EAST"}
+            Dim lRunID As Long = Insert(typConnection, "INSERT INTO [DeliveryRun] ([Code], [Description], [Active]) VALUES (@Code, @Code, 1)", New Hashtable From {{"@Code", sRun}})
+            typSlip.DeliveryRuns.Add(New cls_SalesOrderBulkSlipDelivRun With {.DeliveryRunID = lRunID})
+        Next
+
+        Assert.True(clsSalesOrderBulkSlip.InsertSalesOrderBulkSlip(typSlip, typConnection))
+
+        Dim typRead As cls_SalesOrderBulkSlip = clsSalesOrderBulkSlip.GetSalesOrderBulkSlip(typSlip.ID, typConnection)
+        Assert.Equal("BS0001", typRead.SlipNumber)
+        Assert.Equal("NORTH, EAST", typRead._DeliveryRunCodes)
+        Assert.Equal("NORTH, EAST", clsSalesOrderBulkSlip.GetBulkSlipList("", False, typConnection).Single()._DeliveryRunCodes)
+
+        ' Two orders want 8 and 5 of BOLT, of which 12 are free; 5 of NUT are wanted and 5 are free.
+        Dim lBolt As Long = AddStockedProduct(typConnection, "BOLT", 15, 3)
+        Dim lNut As Long = AddStockedProduct(typConnection, "NUT", 5, 0)
+        Dim lstOrders As New List(Of Long)
+        For Each decBolts As Decimal In {8D, 5D}
+            Dim lOrderID As Long = Insert(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [WarehouseID]) VALUES (@OrderNo, '00', 4)", New Hashtable From {{"@OrderNo", "SO" & decBolts}})
+            For Each kvpLine In {New KeyValuePair(Of Long, Decimal)(lBolt, decBolts), New KeyValuePair(Of Long, Decimal)(lNut, decBolts - 4)}
+                Insert(typConnection, "INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID], [SOHQtyOrdered]) VALUES (@OrderID, @ProductID, 4, @Qty)",
+                       New Hashtable From {{"@OrderID", lOrderID}, {"@ProductID", kvpLine.Key}, {"@Qty", kvpLine.Value}})
+            Next
+            lstOrders.Add(lOrderID)
+        Next
+
+        Dim dvwShort As DataView = clsSalesOrderBulkSlip.FindInsufficientStock(lstOrders, typConnection)
+
+        Assert.Equal({"SO5", "SO8"}, dvwShort.Cast(Of DataRowView).Select(Function(r) r("OrderNo").ToString()).ToArray())
+        Assert.All(dvwShort.Cast(Of DataRowView), Sub(r) Assert.Equal("BOLT", r("ProductCode").ToString()))
+        Assert.Equal(12D, CDec(dvwShort(0)("SOHQtyAvailable")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderBulkSlipIsCancelledFreeingItsOrdersAndItsOrdersShortOfStockAreFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
+        ' The slip's statuses are looked up by their Value.
+        Dim sStatus As String = "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('CUSTOMER_ORDER_PHYSICAL_STATUS', @Code, @Code, @Status, @Status)"
+        Dim lEnteredID As Long = Insert(typConnection, sStatus, New Hashtable From {{"@Code", "ENT"}, {"@Status", CInt(eCustOrdPhysicalStatus.Entered)}})
+        Dim lCancelledID As Long = Insert(typConnection, sStatus, New Hashtable From {{"@Code", "CAN"}, {"@Status", CInt(eCustOrdPhysicalStatus.Cancelled)}})
+        Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}
+        Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim lBolt As Long = AddStockedProduct(typConnection, "BOLT", 6, 0)
+        Dim lOrderID As Long = Insert(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [WarehouseID], [PrincipalID], [BulkPickSlipID]) VALUES ('CO1', '00', 4, 0, @SlipID)",
+                                      New Hashtable From {{"@SlipID", typSlip.ID}})
+        Insert(typConnection, "INSERT INTO [CustomerOrderLine] ([CustomerOrderID], [ProductID], [SOHQuantity]) VALUES (@OrderID, @ProductID, 7)", New Hashtable From {{"@OrderID", lOrderID}, {"@ProductID", lBolt}})
+
+        ' 7 of BOLT are wanted and 6 are free.
+        Dim dvwShort As DataView = clsCustomerOrderBulkSlip.FindInsufficientStock(New List(Of Long) From {lOrderID}, typConnection)
+        Assert.Equal("CO1", dvwShort.Cast(Of DataRowView).Single()("OrderNo").ToString())
+        Assert.Equal(6D, CDec(dvwShort(0)("SOHQtyAvailable")))
+
+        Assert.True(clsCustomerOrderBulkSlip.CancelCustomerOrderBulkPickSlip(typSlip.ID, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_CustomerOrderBulkSlip = clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(typSlip.ID, typConnection)
+        Assert.Equal("CB0001", typRead.SlipNumber)
+        Assert.Equal(lCancelledID, typRead.StatusID)
+        Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataSet("SELECT [BulkPickSlipID] FROM [CustomerOrder] WHERE [ID] = " & lOrderID).Tables(0).Rows(0)(0)))
+        ' A cancelled slip is not cancelled again.
+        Assert.False(clsCustomerOrderBulkSlip.CancelCustomerOrderBulkPickSlip(typSlip.ID, typConnection))
+        Assert.Contains("clsCustomerOrderBulkSlip_2", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
