@@ -4010,7 +4010,9 @@ GO
 CREATE TABLE [SenderReceiver] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(255) NOT NULL DEFAULT '',
-    [Name] NVARCHAR(255) NOT NULL DEFAULT ''
+    [Name] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_BankDeposit] (
@@ -9947,6 +9949,17 @@ VALUES ('grdStockPutawayBatchBin',
 GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
+-- Senders and receivers' names, contacts and notes by language (shared with transport).
+CREATE TABLE [SenderReceiver_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [ContactPerson] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
 -- Sales order bulk slips: the codes (@UseCode 1) or descriptions of a slip's delivery runs in one line, joined with ', '.
 CREATE FUNCTION [dbo].[ConcatSalesBulkDelivRuns] (@SalesOrderBulkSlipID INT, @UseCode INT)
 RETURNS NVARCHAR(MAX)

@@ -232,4 +232,22 @@ Public Class PurchasingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BulkEditOfAnOrderNotLockedByTheUserIsRefused()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        Assert.Equal("PO0001-00", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "PURCHASE_ORDER", CInt(eRecordLockType.PurchaseOrder))
+        Dim typEdit As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrderDetails(typOrder.ID, typConnection)
+        typEdit.PurchaseOrderLines(0).QtyOrdered = 5
+
+        Assert.False(clsPurchaseOrderBulk.SaveBulkDetails(New List(Of cls_PurchaseOrder) From {typEdit}, New List(Of cls_PurchaseOrderLine), typConnection))
+
+        Assert.Contains("clsPurchaseOrderBulk_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(3D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [QtyOrdered] FROM [PurchaseOrderLine]").Tables(0).Rows(0)(0)))
+    End Sub
+
 End Class

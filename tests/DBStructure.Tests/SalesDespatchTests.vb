@@ -82,4 +82,30 @@ Public Class SalesDespatchTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ProFormaInvoiceOfAnOrderPrintsToPdf()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        Dim typOrder As cls_SalesOrder = SaveOrder(typConnection, lProductID, lCartonID, 5)
+        ' The layout's sections: XML in TextField4, the section's height in NumField1 and the page's in NumField2.
+        Dim colSections As New Dictionary(Of String, String) From {
+            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL></HEADER>"},
+            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product% %QtyOrdered% %LineTotal%</LABEL>"},
+            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
+            {"DocumentFooter", "<FOOTER HEIGHT=""10""><LABEL X=""10"" Y=""2"" WIDTH=""150"" HEIGHT=""6"">%TotalAmount%</LABEL></FOOTER></REPORT>"}}
+        For Each kvp In colSections
+            Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', @Code, @Code, @Section, 10, 297, 1, GETDATE())",
+                   New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}})
+        Next
+        Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(sFolder)
+
+        Assert.True(clsSalesOrderProFormaInvoice.PrintProFormaInvoiceToPDF(typOrder.ID, sFolder, "SO0001.pdf", typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "SO0001.pdf"), 0, 4))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

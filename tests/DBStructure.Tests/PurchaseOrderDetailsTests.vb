@@ -1,0 +1,115 @@
+''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, and requests gathered into orders, on the stand-in database.</summary>
+Public Class PurchaseOrderDetailsTests
+
+    ''' <summary>Runs SQL with parameters and returns the new row's ID.</summary>
+    Private Shared Function Insert(ByVal typConnection As clsConnectionVars, ByVal sSQL As String, ByVal hshParameters As Hashtable) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, hshParameters), typConnection.dbcConnector.GetErrorException()?.Message)
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    <Fact>
+    Public Sub PurchaseOrderInstructionIsFoundByItsCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typInstruction As New cls_PurchaseOrderInstruction With {.Code = "FRAGILE", .Description = "Fragile goods", .Instruction = "Stack no more than two high", .Sorting = 1, .Active = 1, .WarehouseID = 4, .IsAutoPrint = DBConnector.YesNoType.Yes}
+
+        Assert.True(clsPurchaseOrderInstruction.InsertPurchaseOrderInstruction(typInstruction, typConnection))
+
+        Dim typRead As cls_PurchaseOrderInstruction = clsPurchaseOrderInstruction.GetPurchaseOrderInstruction(" WHERE [Code] = 'FRAGILE'", typConnection)
+        Assert.Equal("Stack no more than two high", typRead.Instruction)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.IsAutoPrint)
+        Assert.True(clsPurchaseOrderInstruction.IsExist_Instruction("FRAGILE", typConnection))
+        ' The instruction being edited does not count as a second one with its code.
+        Assert.False(clsPurchaseOrderInstruction.IsExist_Instruction("FRAGILE", typConnection, typRead.ID))
+        typRead.Description = "Fragile"
+        Assert.True(clsPurchaseOrderInstruction.UpdatePurchaseOrderInstruction(typRead, typConnection))
+        Assert.Equal("Fragile", clsPurchaseOrderInstruction.GetInstructionDetails(typConnection, " WHERE [WarehouseID] = 4").Tables(0).Rows.Cast(Of DataRow).Single()("Description").ToString())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ShippingDetailOfAPurchaseOrderIsSavedChangedAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typShipping As New cls_PurchaseOrderShippingDetail With {.PurchaseOrderID = 7, .VesselName = "Southern Star", .DespatchDate = New Date(2026, 3, 1), .ETADate = New Date(2026, 4, 2),
+                                                                  .BillOfLadingNumber = "BL-100", .Active = DBConnector.YesNoType.Yes}
+        Assert.True(clsPurchaseOrderShippingDetail.InsertPurchaseOrderShippingDetail(typShipping, typConnection))
+        Dim typRead As cls_PurchaseOrderShippingDetail = clsPurchaseOrderShippingDetail.GetPurchaseOrderShippingDetail(" WHERE [PurchaseOrderID] = 7", typConnection)
+        Assert.Equal("Southern Star", typRead.VesselName)
+        Assert.Equal(New Date(2026, 4, 2), typRead.ETADate)
+        typRead.ArrivalDate = New Date(2026, 4, 5)
+
+        Assert.True(clsPurchaseOrderShippingDetail.UpdatePurchaseOrderShippingDetail(typRead, typConnection))
+        Assert.Equal(New Date(2026, 4, 5), clsPurchaseOrderShippingDetail.GetPurchaseOrderShippingDetail(typRead.ID, typConnection).ArrivalDate)
+
+        Assert.True(clsPurchaseOrderShippingDetail.DeletePurchaseOrderShippingDetail(typRead, typConnection))
+        Assert.Equal(0L, clsPurchaseOrderShippingDetail.GetPurchaseOrderShippingDetail(" WHERE [PurchaseOrderID] = 7 AND [Active] = 1", typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CostDetailsOfAnOrderAreSavedAndKeptAsItsSuppliersTemplate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFreightID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST", "FRT", 0)
+        Dim lDutyID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST", "DUTY", 0)
+        Dim typOrder As New cls_PurchaseOrder With {.ID = 7, .SupplierID = 3}
+        ' Freight at 5% is kept; duty with no rate is left out.
+        typOrder.PurchaseOrderCostDetails.Add(New cls_PurchaseOrderCostDetail With {.PurchaseCostID = lFreightID, .CostMethodENum = 1, .Rate1 = 5, .Rate1IsPercent = DBConnector.YesNoType.Yes})
+        typOrder.PurchaseOrderCostDetails.Add(New cls_PurchaseOrderCostDetail With {.PurchaseCostID = lDutyID, .CostMethodENum = 1})
+
+        Assert.True(clsPurchaseOrderCostDetail.InsertPurchaseOrderCostDetail_List(typOrder, typConnection))
+        clsPurchaseOrderCostDetailTemplate.InsertPurchaseOrderCostDetail_List(typOrder, New cls_PurchaseOrderCostDetailTemplate With {.ProductID = 31, .SupplierID = 3}, typConnection)
+
+        Dim typCost As cls_PurchaseOrderCostDetail = clsPurchaseOrderCostDetail.GetPurchaseOrderCostDetail(" WHERE [PurchaseOrderID] = 7", typConnection)
+        Assert.Equal("FRT", typCost._CostCode)
+        Assert.Equal(5, typCost.Rate1, 2)
+        Assert.Single(clsPurchaseOrderCostDetail.GetPurchaseOrderCostDetail_Dataset(" WHERE [PurchaseOrderID] = 7", typConnection).Tables(0).Rows)
+        Dim typTemplate As cls_PurchaseOrderCostDetailTemplate = clsPurchaseOrderCostDetailTemplate.GetPurchaseOrderCostDetailTemplate(" WHERE [ProductID] = 31 AND [SupplierID] = 3", typConnection)
+        Assert.Equal(lFreightID, typTemplate.PurchaseCostID)
+        Assert.Equal(5, typTemplate.Rate1, 2)
+        Assert.Equal(DBConnector.YesNoType.Yes, typTemplate.Active)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderInAnOpenCostUpdateIsFoundUntilTheUpdateIsDone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST_UPDATE_STATUS", "OPEN", 1)
+        Dim lDoneID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST_UPDATE_STATUS", "DONE", 3)
+        Dim lOrderID As Long = Insert(typConnection, "INSERT INTO [PurchaseOrder] ([OrderNo], [BackOrderNo]) VALUES ('PO0009', '00')", New Hashtable)
+        Dim typUpdate As New cls_PurchaseOrderCostUpdate With {.ID = Insert(typConnection, "INSERT INTO [PurchaseOrderCostUpdate] ([UpdateNo], [StatusID]) VALUES ('CU0001', @StatusID)", New Hashtable From {{"@StatusID", lOpenID}})}
+        typUpdate.LineExtraCharges.Add(New cls_PurchaseOrderCostUpdateLineExtraCharge With {.PurchaseOrderID = lOrderID, .PurchaseOrderLineID = 21, .ExtraChargeID = 2, .ProductCost = 12.5})
+
+        Assert.True(clsPurchaseOrderCostUpdateLineExtraCharge.SavePurchaseOrderCostUpdateLineExtraCharges(typUpdate, typConnection))
+
+        Assert.True(clsPurchaseOrderCostUpdateLineExtraCharge.IsPurchaseOrderInCostUpdate(lOrderID, 0, typConnection))
+        ' The update itself is left out when it is the one being edited.
+        Assert.False(clsPurchaseOrderCostUpdateLineExtraCharge.IsPurchaseOrderInCostUpdate(lOrderID, typUpdate.ID, typConnection))
+        Dim sFound As String = ""
+        Assert.True(clsPurchaseOrderCostUpdateLineExtraCharge.ArePurchaseOrdersInCostUpdate(New List(Of Long) From {lOrderID}, 0, typConnection, sFound))
+        Assert.Contains("PO0009-00", sFound)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [PurchaseOrderCostUpdate] SET [StatusID] = @StatusID", New Hashtable From {{"@StatusID", lDoneID}}))
+        Assert.False(clsPurchaseOrderCostUpdateLineExtraCharge.IsPurchaseOrderInCostUpdate(lOrderID, 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRequestsGatheredForOrderingAreNumberedWithTheirLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "PURCHASEREQUESTTOORDER", "PurchaseRequestToOrder", "RequestToOrderNo", "RO")
+        Dim typGather As New cls_PurchaseRequestToOrder With {.SupplierID = 3, .WarehouseID = 4, .ProductID = 31}
+        typGather.RequestToOrderLines = {New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 51, .SupplierID = 3, .CostPrice = 2.5D},
+                                         New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 52, .SupplierID = 3, .CostPrice = 4D}}
+
+        Assert.True(clsPurchaseRequestToOrder.InsertPurchaseRequestToOrder(typGather, typConnection))
+
+        Dim typRead As cls_PurchaseRequestToOrder = clsPurchaseRequestToOrder.GetPurchaseRequestToOrder(typGather.ID, typConnection)
+        Assert.Equal("RO0001", typRead.RequestToOrderNo)
+        Assert.Equal(4L, typRead.WarehouseID)
+        Dim typLine As cls_PurchaseRequestToOrderLine = clsPurchaseRequestToOrderLine.GetPurchaseRequestToOrderLine(" WHERE [PurchaseRequestLineID] = 52", typConnection)
+        Assert.Equal(typGather.ID, typLine.RequestToOrderID)
+        Assert.Equal(4D, typLine.CostPrice)
+        Assert.True(clsPurchaseRequestToOrder.DeletePurchaseRequestToOrder(typGather.ID, typConnection))
+        Assert.Equal(0L, clsPurchaseRequestToOrder.GetPurchaseRequestToOrder(typGather.ID, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
