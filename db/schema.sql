@@ -10997,6 +10997,217 @@ CREATE TABLE [ServerQueue] (
     [PrinterAreaID] INT NOT NULL DEFAULT 0
 )
 GO
+-- Work a handheld leaves for the server queue (clsServerQueue), one set a queued document, removed once processed: a customer
+-- order's pick (header, scanned batches with their bins, charges, shipments and traced-out serials), a stock order's receipt
+-- (header, batches, charges), a bulk pick slip's pick (header and batches), a manifest's label check, and a purchase order's
+-- receipt (header, with OrderNo set for an order made on the handheld, and its scanned bin lines, PurchaseOrderLineID 0 for a
+-- product the order did not have); and the customer orders whose pick a handheld must take again.
+CREATE TABLE [ServerCustomerOrderPick] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [StockBinLocationID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedFlag] INT NOT NULL DEFAULT 0,
+    [ScannedFlag] INT NOT NULL DEFAULT 0,
+    [CreateSerial] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ChargeAccountID] INT NOT NULL DEFAULT 0,
+    [CalculateAccountID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickShipment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickTraceOut] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [AuthorisedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceipt] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [IsNew] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [DeliveryDocketNo] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceiptBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ScannedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceiptCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderBulkPick] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkPickSlipID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderBulkPickBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkPickSlipID] INT NOT NULL DEFAULT 0,
+    [CNItemLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [StockBinLocationID] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedFlag] INT NOT NULL DEFAULT 0,
+    [CrossDockFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerLabelVerification] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkSlipID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerPurchaseOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [OrderNo] NVARCHAR(255) NULL,
+    [BackOrderNo] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [DateWanted] DATETIME NULL,
+    [AllowBackOrderFlag] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DeliveryDocketNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ReceiptDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerPurchaseOrderBinLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PDA_RepickQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [WhenLogged] DATETIME NULL
+)
+GO
+-- Server queue: a purchase order made on a handheld, from its principal, warehouse, supplier, reference, user and delivery docket;
+-- status Entered, its number and lines follow from the queue.
+CREATE PROCEDURE [dbo].[InsertPurchaseOrder] @PrincipalID INT, @WarehouseID INT, @SupplierID INT, @Reference NVARCHAR(255), @UserID INT, @DeliveryDocketNo NVARCHAR(255)
+AS
+BEGIN
+    INSERT INTO PurchaseOrder (PrincipalID, WarehouseID, SupplierID, Reference, DeliveryDocketNo, EnteredByID, LastUpdatedByID, OrderDate, DateCreated, LastUpdated, StatusID, BuyExchangeRate, BuyExchangeRateOrig)
+    VALUES (@PrincipalID, @WarehouseID, @SupplierID, ISNULL(@Reference, ''), @UserID, @UserID, @UserID, GETDATE(), GETDATE(), GETDATE(),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0), 1, 1)
+END
+GO
+-- Server queue: a scanned bin line of a purchase order's receipt. With @PurchaseOrderLineID 0 the product gets a new line on the
+-- order (in the product's unit @UOMID, ordered as received); the line takes the received quantity, in stock units too, and a
+-- batch detail for the serial or batch, grade, use-by date and bin (no package: the caller passes @PackageID 0), its quantity held as scanned (PDAQtyReceived) when the
+-- receipt is the whole order (@IsReceiptAll 1), else received.
+CREATE PROCEDURE [dbo].[SavePurchaseOrderBinLine] @PurchaseOrderID INT, @PurchaseOrderLineID INT, @ProductID INT, @SerialBatch NVARCHAR(255),
+    @QtyReceived DECIMAL(18,6), @UOMID INT, @GradeID INT, @UseByDate DATETIME, @BinLocationID INT, @PackageID INT = 0, @IsReceiptAll INT = 0
+AS
+BEGIN
+    DECLARE @LineID INT
+    DECLARE @ProductUOMID INT
+    DECLARE @ConversionQty DECIMAL(18,6)
+    SET @LineID = @PurchaseOrderLineID
+    SELECT @ProductUOMID = ID, @ConversionQty = ConversionQty FROM ProdAltUOM WHERE ProductID = @ProductID AND (UOMID = @UOMID OR ID = @UOMID)
+    IF @ProductUOMID IS NULL SET @ProductUOMID = @UOMID
+    IF @ConversionQty IS NULL OR @ConversionQty = 0 SET @ConversionQty = 1
+    IF @LineID <= 0
+    BEGIN
+        INSERT INTO PurchaseOrderLine (PurchaseOrderID, ProductID, ProductUOMID, QtyOrdered, SOHQtyOrdered, OriginalDate,
+            LineNumber)
+        VALUES (@PurchaseOrderID, @ProductID, @ProductUOMID, @QtyReceived, @QtyReceived * @ConversionQty, GETDATE(),
+            CAST(ISNULL((SELECT COUNT(ID) FROM PurchaseOrderLine WHERE PurchaseOrderID = @PurchaseOrderID), 0) + 1 AS NVARCHAR(50)))
+        SET @LineID = @@IDENTITY
+    END
+    UPDATE PurchaseOrderLine
+    SET QtyReceived = QtyReceived + @QtyReceived, SOHQtyReceived = SOHQtyReceived + @QtyReceived * @ConversionQty
+    WHERE ID = @LineID
+    INSERT INTO PurchaseOrderBatchDetail (PurchaseOrderID, PurchaseOrderLineID, SerialBatch, UseByDate, GradeID, BinLocationID,
+        QtyOrdered, SOHQtyOrdered, QtyReceived, SOHQtyReceived, PDAQtyReceived)
+    VALUES (@PurchaseOrderID, @LineID, ISNULL(@SerialBatch, ''), @UseByDate, @GradeID, @BinLocationID, @QtyReceived, @QtyReceived * @ConversionQty,
+        CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived END, CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived * @ConversionQty END,
+        CASE WHEN @IsReceiptAll = 1 THEN @QtyReceived ELSE 0 END)
+END
+GO
 -- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'ENT', 'Entered', 1)
 GO

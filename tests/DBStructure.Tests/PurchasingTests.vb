@@ -250,4 +250,34 @@ Public Class PurchasingTests
         Assert.Equal(3D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [QtyOrdered] FROM [PurchaseOrderLine]").Tables(0).Rows(0)(0)))
     End Sub
 
+    <Fact>
+    Public Sub ReceiptScannedOnAHandheldIsAppliedByTheServerQueue()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        Assert.Equal("PO0001-00", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        Dim lLineID As Long = typOrder.PurchaseOrderLines(0).ID
+        ' The handheld leaves the receipt of 2 cartons of batch B7 into bin 5.
+        Dim hshReceipt As New Hashtable From {{"@OrderID", typOrder.ID}, {"@StatusID", typOrder.StatusID}, {"@When", New Date(2026, 6, 2)}, {"@LineID", lLineID}, {"@ProductID", lProductID}, {"@UOMID", lUOMID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ServerPurchaseOrder] ([PurchaseOrderID], [SupplierID], [WarehouseID], [Reference], [DeliveryDocketNo], [StatusID], [ReceiptDate], [UserID]) VALUES (@OrderID, 7, 1, 'Q-1', 'DD-5', @StatusID, @When, 1)", hshReceipt))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ServerPurchaseOrderBinLine] ([PurchaseOrderID], [PurchaseOrderLineID], [ProductID], [SerialBatch], [BinLocationID], [UOMID], [QtyReceived]) VALUES (@OrderID, @LineID, @ProductID, 'B7', 5, @UOMID, 2)", hshReceipt))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ServerQueue] ([ReferenceTypeEnum], [ReferenceID], [UserID], [LogWhen]) VALUES (@Type, @OrderID, 1, GETDATE())",
+                                                       New Hashtable From {{"@Type", CInt(eServerQueueReferenceType.PurchaseOrder)}, {"@OrderID", typOrder.ID}}))
+
+        clsServerQueue.ProcessQueue(typConnection)
+
+        Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataSet("SELECT COUNT(*) FROM [ServerQueue]").Tables(0).Rows(0)(0)))
+        Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataSet("SELECT COUNT(*) FROM [ServerPurchaseOrderBinLine]").Tables(0).Rows(0)(0)))
+        Dim typRead As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrderDetails(typOrder.ID, typConnection, True)
+        Assert.Equal("DD-5", typRead.DeliveryDocketNo)
+        Assert.Equal(2, typRead.PurchaseOrderLines.Single().QtyReceived, 2)
+        Assert.Equal("B7", typRead.PurchaseOrderLines(0).BatchDetailLines.Single().SerialBatch)
+        Assert.Equal(5L, typRead.PurchaseOrderLines(0).BatchDetailLines(0).BinLocationID)
+        ' The carton still to come is on a back order.
+        Assert.Equal(1D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [QtyOrdered] FROM [PurchaseOrderLine] WHERE [PurchaseOrderID] <> " & typOrder.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
