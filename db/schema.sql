@@ -74,11 +74,11 @@ CREATE TABLE [ClientPreferences] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [GroupNameID] INT NOT NULL,
     [FieldName] NVARCHAR(100) NOT NULL,
-    [DefaultID] INT NULL,
+    [DefaultID] INT NOT NULL DEFAULT 0,
     [DefaultCode] NVARCHAR(100) NULL,
     [DefaultDesc] NVARCHAR(255) NULL,
-    [Hide] INT NULL,
-    [Mandatory] INT NULL,
+    [Hide] INT NOT NULL DEFAULT 0,
+    [Mandatory] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL
 )
 GO
@@ -1614,7 +1614,8 @@ CREATE TABLE [TMS_ManifestLine] (
     [ActualArrivalTime] DATETIME NULL,
     [PrevPlanningID] INT NOT NULL DEFAULT 0,
     [NextPlanningID] INT NOT NULL DEFAULT 0,
-    [LastMovementDate] DATETIME NULL
+    [LastMovementDate] DATETIME NULL,
+    [SMSStatusID] INT NOT NULL DEFAULT 0
 )
 GO
 -- The e-mail queue (clsEmailLog): a header numbered by the AUTO_NUMBER parameter EMAIL_LOG_HEADER,
@@ -3812,15 +3813,15 @@ GO
 -- The purchase order statuses (NumField1 holds ePurchaseOrderStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'ENT', 'Entered', 1)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 2)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 6)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 3)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 4)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 4)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 2)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 5)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 3)
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 6)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 5)
 GO
 
 CREATE TABLE [FML_BatchCardLine] (
@@ -5114,6 +5115,264 @@ END
 GO
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
 -- (issue 13 writes here)
+-- dbo.ConvertFromUTCDate: a time kept in UTC as the local time of the time zone whose ID, Offset (hours)
+-- and DSTUsedFlag are given; with daylight saving used, an hour more inside one of the zone's
+-- TimeZoneDSTDate periods (ends included), as clsTimeZone.GetFromUTCDate does.
+CREATE FUNCTION [dbo].[ConvertFromUTCDate] (@UTCDate DATETIME, @TimeZoneID INT, @Offset FLOAT, @DSTUsedFlag INT)
+RETURNS DATETIME
+AS
+BEGIN
+    DECLARE @Hours FLOAT
+    SET @Hours = @Offset
+    IF @DSTUsedFlag = 1 AND EXISTS (SELECT 1 FROM [TimeZoneDSTDate] WHERE [TimeZoneID] = @TimeZoneID AND [StartDate] <= @UTCDate AND [EndDate] >= @UTCDate)
+        SET @Hours = @Hours + 1
+    RETURN DATEADD(MINUTE, CAST(ROUND(@Hours * 60, 0) AS INT), @UTCDate)
+END
+GO
+-- dbo.ConcatFleetLink: the fleet numbers of a fleet link's units, in the order they were linked, as one text.
+CREATE FUNCTION [dbo].[ConcatFleetLink] (@FleetLinkID INT)
+RETURNS NVARCHAR(1000)
+AS
+BEGIN
+    DECLARE @FleetNumbers NVARCHAR(1000)
+    SET @FleetNumbers = ''
+    SELECT @FleetNumbers = @FleetNumbers + CASE WHEN @FleetNumbers = '' THEN '' ELSE ', ' END + ISNULL([Fleet].[FleetNo], '')
+    FROM [FleetLinkLine]
+    INNER JOIN [Fleet] ON [Fleet].[ID] = [FleetLinkLine].[FleetID]
+    WHERE [FleetLinkLine].[FleetLinkID] = @FleetLinkID
+    ORDER BY [FleetLinkLine].[ID]
+    RETURN @FleetNumbers
+END
+GO
+-- dbo.ConcatManifestFleet: the fleet numbers of a manifest's fleet, as one text.
+CREATE FUNCTION [dbo].[ConcatManifestFleet] (@ManifestID INT)
+RETURNS NVARCHAR(1000)
+AS
+BEGIN
+    DECLARE @FleetNumbers NVARCHAR(1000)
+    SET @FleetNumbers = ''
+    SELECT @FleetNumbers = @FleetNumbers + CASE WHEN @FleetNumbers = '' THEN '' ELSE ', ' END + ISNULL([Fleet].[FleetNo], '')
+    FROM [TMS_ManifestFleet]
+    INNER JOIN [Fleet] ON [Fleet].[ID] = [TMS_ManifestFleet].[FleetID]
+    WHERE [TMS_ManifestFleet].[ManifestID] = @ManifestID
+    ORDER BY [TMS_ManifestFleet].[ID]
+    RETURN @FleetNumbers
+END
+GO
+-- dbo.ConcatManifestRego: the registration numbers of a manifest's fleet, as one text.
+CREATE FUNCTION [dbo].[ConcatManifestRego] (@ManifestID INT)
+RETURNS NVARCHAR(1000)
+AS
+BEGIN
+    DECLARE @Regos NVARCHAR(1000)
+    SET @Regos = ''
+    SELECT @Regos = @Regos + CASE WHEN @Regos = '' THEN '' ELSE ', ' END + ISNULL([Fleet].[RegistrationNo], '')
+    FROM [TMS_ManifestFleet]
+    INNER JOIN [Fleet] ON [Fleet].[ID] = [TMS_ManifestFleet].[FleetID]
+    WHERE [TMS_ManifestFleet].[ManifestID] = @ManifestID
+    ORDER BY [TMS_ManifestFleet].[ID]
+    RETURN @Regos
+END
+GO
+-- dbo.ConcatSalesOrderCons: the numbers of the consignments that a sales order's lines are on, each once, as one
+-- text (the order's ConsignmentReference).
+CREATE FUNCTION [dbo].[ConcatSalesOrderCons] (@SalesOrderID INT)
+RETURNS NVARCHAR(1000)
+AS
+BEGIN
+    DECLARE @Consignments NVARCHAR(1000)
+    SET @Consignments = ''
+    SELECT @Consignments = @Consignments + CASE WHEN @Consignments = '' THEN '' ELSE ', ' END + ISNULL([Cons].[Consignment_Number], '')
+    FROM (SELECT DISTINCT [TMS_Consignment].[ID], [TMS_Consignment].[Consignment_Number]
+          FROM [SalesOrderLine]
+          INNER JOIN [TMS_Consignment] ON [TMS_Consignment].[ID] = [SalesOrderLine].[ConsignmentID]
+          WHERE [SalesOrderLine].[SalesOrderID] = @SalesOrderID) AS [Cons]
+    ORDER BY [Cons].[ID]
+    RETURN @Consignments
+END
+GO
+-- dbo.CanManifestBeCancelled: 1 while nothing on the manifest has moved: no line's item has left (OutActualFlag of the
+-- planning row it came from) or arrived (InActualFlag of the row it goes to); else 0.
+CREATE FUNCTION [dbo].[CanManifestBeCancelled] (@ManifestID INT)
+RETURNS BIT
+AS
+BEGIN
+    IF EXISTS (SELECT 1 FROM [TMS_ManifestLine]
+               INNER JOIN [TMS_ConsignmentPlanning] ON [TMS_ConsignmentPlanning].[ID] = [TMS_ManifestLine].[PrevPlanningID]
+               WHERE [TMS_ManifestLine].[ManifestID] = @ManifestID AND [TMS_ConsignmentPlanning].[OutActualFlag] = 1)
+        RETURN 0
+    IF EXISTS (SELECT 1 FROM [TMS_ManifestLine]
+               INNER JOIN [TMS_ConsignmentPlanning] ON [TMS_ConsignmentPlanning].[ID] = [TMS_ManifestLine].[NextPlanningID]
+               WHERE [TMS_ManifestLine].[ManifestID] = @ManifestID AND [TMS_ConsignmentPlanning].[InActualFlag] = 1)
+        RETURN 0
+    RETURN 1
+END
+GO
+-- dbo.RemoveTrackingFromManifest: takes every consignment off a manifest, as GetSQL_RemoveTrackingFromManifest does for
+-- one line: the planning rows the lines came from are no longer proposed out (a pickup's goes back to the Pickup
+-- TRACKING_STATUS, NumField1 1), the lines go, and the manifest's slips need printing again.
+CREATE PROCEDURE [dbo].[RemoveTrackingFromManifest] @ManifestID INT
+AS
+BEGIN
+    DECLARE @PickupStatusID INT
+    SELECT @PickupStatusID = [ID] FROM [Param] WHERE [Param] = 'TRACKING_STATUS' AND [NumField1] = 1
+    UPDATE [TMS_ConsignmentPlanning]
+    SET [OutProposedFlag] = 0
+      , [LastMovementDate] = GETDATE()
+      , [StatusID] = CASE WHEN @PickupStatusID IS NOT NULL
+                               AND EXISTS (SELECT 1 FROM [TMS_ManifestLine]
+                                           WHERE [TMS_ManifestLine].[PrevPlanningID] = [TMS_ConsignmentPlanning].[ID]
+                                             AND [TMS_ManifestLine].[ManifestID] = @ManifestID AND [TMS_ManifestLine].[ManifestType] = 1)
+                          THEN @PickupStatusID ELSE [StatusID] END
+    WHERE [ID] IN (SELECT [PrevPlanningID] FROM [TMS_ManifestLine] WHERE [ManifestID] = @ManifestID)
+    DELETE FROM [TMS_ManifestLine] WHERE [ManifestID] = @ManifestID
+    UPDATE [TMS_Manifest] SET [BulkSlipPrintNeededFlag] = 1 WHERE [ID] = @ManifestID
+END
+GO
+-- dbo.GetNextManifestLineIDToPickupDeliver: the manifest's next line still to be picked up or delivered (the lowest
+-- OrderPosition whose TRACKING_STATUS is none of Delivered 6, Completed 7, Confirmed 8, Not delivered 10, Unable to
+-- pick up 12, Picked up 14, Picked up empty 18); 0 when none is left.
+CREATE FUNCTION [dbo].[GetNextManifestLineIDToPickupDeliver] (@ManifestID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @LineID INT
+    SELECT TOP 1 @LineID = [TMS_ManifestLine].[ID]
+    FROM [TMS_ManifestLine]
+    LEFT JOIN [Param] ON [Param].[ID] = [TMS_ManifestLine].[LineStatusID]
+    WHERE [TMS_ManifestLine].[ManifestID] = @ManifestID
+      AND ISNULL([Param].[NumField1], 0) NOT IN (6, 7, 8, 10, 12, 14, 18)
+    ORDER BY [TMS_ManifestLine].[OrderPosition], [TMS_ManifestLine].[ID]
+    RETURN ISNULL(@LineID, 0)
+END
+GO
+-- dbo.GetConsignmentManifestTotalDuration: the minutes of the activities on a manifest's lines (days, hours and
+-- minutes of each TMS_ManifestActivity).
+CREATE FUNCTION [dbo].[GetConsignmentManifestTotalDuration] (@ManifestID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @Minutes INT
+    SELECT @Minutes = SUM(CAST([TMS_ManifestActivity].[DurationDay] * 1440 + [TMS_ManifestActivity].[DurationHour] * 60 + [TMS_ManifestActivity].[DurationMinute] AS INT))
+    FROM [TMS_ManifestLine]
+    INNER JOIN [TMS_ManifestActivity] ON [TMS_ManifestActivity].[ID] = [TMS_ManifestLine].[ManifestActivityID]
+    WHERE [TMS_ManifestLine].[ManifestID] = @ManifestID
+    RETURN ISNULL(@Minutes, 0)
+END
+GO
+-- dbo.GetAutoCreateManifestTemplate: the manifest templates to make a manifest from today, with the manifest's date:
+-- set to auto-create, today inside their start and end dates, the date their days ahead of pickup away, that date's
+-- weekday ticked (Pickup_Monday ... Pickup_Sunday; 1 Jan 1900 was a Monday), and none made today already.
+CREATE FUNCTION [dbo].[GetAutoCreateManifestTemplate] ()
+RETURNS TABLE
+AS
+RETURN (
+    SELECT [Templates].[ID], [Templates].[ManifestDate]
+    FROM (SELECT [TMS_ManifestTemplate].[ID], [TMS_ManifestTemplate].[LastAutoCreated]
+               , [TMS_ManifestTemplate].[Pickup_Monday], [TMS_ManifestTemplate].[Pickup_Tuesday], [TMS_ManifestTemplate].[Pickup_Wednesday]
+               , [TMS_ManifestTemplate].[Pickup_Thursday], [TMS_ManifestTemplate].[Pickup_Friday], [TMS_ManifestTemplate].[Pickup_Saturday], [TMS_ManifestTemplate].[Pickup_Sunday]
+               , DATEADD(DAY, [TMS_ManifestTemplate].[AutoCreate_DaysPriorToPickup], CAST(GETDATE() AS DATE)) AS [ManifestDate]
+          FROM [TMS_ManifestTemplate]
+          WHERE [TMS_ManifestTemplate].[AutoCreate] = 1
+            AND ([TMS_ManifestTemplate].[AutoCreate_StartDate] IS NULL OR [TMS_ManifestTemplate].[AutoCreate_StartDate] <= GETDATE())
+            AND ([TMS_ManifestTemplate].[AutoCreate_EndDate] IS NULL OR [TMS_ManifestTemplate].[AutoCreate_EndDate] >= CAST(GETDATE() AS DATE))) AS [Templates]
+    WHERE ([Templates].[LastAutoCreated] IS NULL OR [Templates].[LastAutoCreated] < CAST(GETDATE() AS DATE))
+      AND 1 = CASE DATEDIFF(DAY, '19000101', [Templates].[ManifestDate]) % 7
+                  WHEN 0 THEN [Templates].[Pickup_Monday] WHEN 1 THEN [Templates].[Pickup_Tuesday] WHEN 2 THEN [Templates].[Pickup_Wednesday]
+                  WHEN 3 THEN [Templates].[Pickup_Thursday] WHEN 4 THEN [Templates].[Pickup_Friday] WHEN 5 THEN [Templates].[Pickup_Saturday]
+                  ELSE [Templates].[Pickup_Sunday] END
+)
+GO
+-- dbo.GetCNContainerOrFleetInfo: what carried a consignment, for its invoice: its containers (number, and the length
+-- in NumField1 of the CONTAINER_TYPE), else the fleet of the manifests it was on.
+CREATE FUNCTION [dbo].[GetCNContainerOrFleetInfo] (@ConsignmentID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT 'Container' AS [FleetOrContainer], [TMS_Container].[ContainerNo] AS [FleetOrContainerNo], ISNULL([Param].[NumField1], 0) AS [Length]
+    FROM [TMS_ConsignmentContainer]
+    INNER JOIN [TMS_Container] ON [TMS_Container].[ID] = [TMS_ConsignmentContainer].[ContainerID]
+    LEFT JOIN [Param] ON [Param].[ID] = [TMS_Container].[ContainerTypeID]
+    WHERE [TMS_ConsignmentContainer].[ConsignmentID] = @ConsignmentID
+    UNION ALL
+    SELECT DISTINCT 'Fleet' AS [FleetOrContainer], [Fleet].[FleetNo] AS [FleetOrContainerNo], 0 AS [Length]
+    FROM [TMS_ManifestLine]
+    INNER JOIN [TMS_Manifest] ON [TMS_Manifest].[ID] = [TMS_ManifestLine].[ManifestID]
+    INNER JOIN [Fleet] ON [Fleet].[ID] = [TMS_Manifest].[FleetID]
+    WHERE [TMS_ManifestLine].[ConsignmentID] = @ConsignmentID
+      AND NOT EXISTS (SELECT 1 FROM [TMS_ConsignmentContainer] WHERE [TMS_ConsignmentContainer].[ConsignmentID] = @ConsignmentID)
+)
+GO
+-- dbo.GetPreDeliveryAsTextV2: a consignment's or order's pre-delivery confirmation attempts (ReferenceTableID of
+-- ReferenceTableTypeID) as lines of text, oldest first: when asked, the result, the date confirmed and, with
+-- @WithNotes 1, the notes; each line ends with a line break.
+CREATE FUNCTION [dbo].[GetPreDeliveryAsTextV2] (@ReferenceTableID INT, @ReferenceTableTypeID INT, @WithNotes INT)
+RETURNS NVARCHAR(4000)
+AS
+BEGIN
+    DECLARE @Text NVARCHAR(4000)
+    SET @Text = ''
+    SELECT @Text = @Text + ISNULL(CONVERT(NVARCHAR(10), [TMS_PreDeliveryConfirmationLine].[DateCreated], 103), '')
+                 + ' ' + ISNULL([Param].[Description], '')
+                 + CASE WHEN [TMS_PreDeliveryConfirmationLine].[ConfirmedDeliveryDate] IS NULL THEN ''
+                        ELSE ' ' + CONVERT(NVARCHAR(10), [TMS_PreDeliveryConfirmationLine].[ConfirmedDeliveryDate], 103) END
+                 + CASE WHEN @WithNotes = 1 AND ISNULL([TMS_PreDeliveryConfirmationLine].[Notes], '') <> ''
+                        THEN ' ' + [TMS_PreDeliveryConfirmationLine].[Notes] ELSE '' END
+                 + CHAR(13) + CHAR(10)
+    FROM [TMS_PreDeliveryConfirmationLine]
+    LEFT JOIN [Param] ON [Param].[ID] = [TMS_PreDeliveryConfirmationLine].[ConfirmResultID]
+    WHERE [TMS_PreDeliveryConfirmationLine].[ReferenceTableID] = @ReferenceTableID
+      AND [TMS_PreDeliveryConfirmationLine].[ReferenceTableTypeID] = @ReferenceTableTypeID
+    ORDER BY [TMS_PreDeliveryConfirmationLine].[ID]
+    RETURN @Text
+END
+GO
+-- dbo.GetNextavailScheduleDate: the first day from @StartDate on which a delivery run goes: its DeliveryRunDay rows
+-- hold the days of the delivery cycle it runs on (OffsetDays: days since the cycle's StartDate, modulo its weeks); past
+-- the run's cut-off time the day itself is too late. NULL when the run has no days or the cycle is not set up.
+-- (@WarehouseID is the warehouse the goods leave from; no table here holds days a warehouse is closed.)
+CREATE FUNCTION [dbo].[GetNextavailScheduleDate] (@DeliveryRunID INT, @StartDate DATETIME, @WarehouseID INT)
+RETURNS DATETIME
+AS
+BEGIN
+    DECLARE @FirstDay DATETIME
+    DECLARE @CycleStart DATETIME
+    DECLARE @CycleDays INT
+    DECLARE @Next DATETIME
+    SELECT TOP 1 @CycleStart = [StartDate], @CycleDays = [NumCycleWeeks] * 7 FROM [TMS_DelivCycleSetup] ORDER BY [ID]
+    IF @CycleStart IS NULL OR ISNULL(@CycleDays, 0) = 0
+        RETURN NULL
+    SET @FirstDay = CAST(CAST(@StartDate AS DATE) AS DATETIME)
+    SELECT @FirstDay = DATEADD(DAY, 1, @FirstDay) FROM [DeliveryRun]
+    WHERE [ID] = @DeliveryRunID AND [CutOffTime] IS NOT NULL
+      AND DATEDIFF(MINUTE, CAST(@StartDate AS DATE), @StartDate) > DATEDIFF(MINUTE, CAST([CutOffTime] AS DATE), [CutOffTime])
+    SELECT @Next = MIN(DATEADD(DAY, (([OffsetDays] - DATEDIFF(DAY, @CycleStart, @FirstDay) % @CycleDays) % @CycleDays + @CycleDays) % @CycleDays, @FirstDay))
+    FROM [DeliveryRunDay]
+    WHERE [DeliveryRunID] = @DeliveryRunID
+    RETURN @Next
+END
+GO
+-- dbo.UpdateManifestLineSMSStatus: the MANIFEST_SMS_STATUS of the text message sent for a manifest line (for every
+-- line of the manifest when @ManifestLineID is 0).
+CREATE PROCEDURE [dbo].[UpdateManifestLineSMSStatus] @ManifestID INT, @ManifestLineID INT, @StatusID INT
+AS
+BEGIN
+    UPDATE [TMS_ManifestLine] SET [SMSStatusID] = @StatusID
+    WHERE [ManifestID] = @ManifestID AND (@ManifestLineID = 0 OR [ID] = @ManifestLineID)
+END
+GO
+-- dbo.CreateSendRecvFromDebtor: a sender/receiver for a new debtor, with its number and name, unless one with that
+-- code is there already.
+CREATE PROCEDURE [dbo].[CreateSendRecvFromDebtor] @DebtorID INT
+AS
+BEGIN
+    INSERT INTO [SenderReceiver] ([Code], [Name])
+    SELECT ISNULL([Debtor].[DebtorNo], ''), ISNULL([Debtor].[DebtorName], '')
+    FROM [Debtor]
+    WHERE [Debtor].[ID] = @DebtorID
+      AND NOT EXISTS (SELECT 1 FROM [SenderReceiver] WHERE [SenderReceiver].[Code] = [Debtor].[DebtorNo])
+END
+GO
 -- Consignment credits (clsCNCredit) and their lines.
 CREATE TABLE [TMS_CNCredit] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
@@ -6678,6 +6937,31 @@ CREATE TABLE [DWZ_View] (
     [DateEntered] DATETIME NULL
 )
 GO
+-- Stored statements transport's jobs load by name, with their grid columns: a consignment's items with where each is
+-- now (grdConsignmentItemLine: %CONNOTEID%), a pallet load's pallets with their products (grdPalletLoadProducts:
+-- %PalletLoadID%), a trip plan's planned lines in the driver's time (grdTripPlanEst: %TripPlanID%, %TimeZoneID%).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdConsignmentItemLine',
+ 'SELECT I.[ID], I.[ConsignmentLineID], I.[ItemNo], I.[Items], I.[Pallets], I.[PalletSpaces], I.[Weight], I.[Cubic], I.[DGWeightValue], ISNULL(I.[Barcode], '''') AS [Barcode], I.[Barcode2D], I.[ArticleNumber], I.[LastScanDate], I.[PODID], I.[CustomerOrderLineID], I.[StockOrderLineID], I.[ChildCNItemLineID], L.[Description], P.[LocationReferenceTypeID], P.[LocationReferenceID] FROM [TMS_CNItemLine] AS I INNER JOIN [TMS_ConsignmentLine] AS L ON L.[ID] = I.[ConsignmentLineID] LEFT JOIN [TMS_ConsignmentPlanning] AS P ON P.[CNItemLineID] = I.[ID] AND P.[InActualFlag] = 1 AND P.[OutActualFlag] = 0 WHERE L.[ConsignmentID] = %CONNOTEID% ORDER BY L.[ID], I.[ItemNo]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A consignment''s items: %CONNOTEID% the consignment.', 'Consignment items'),
+('grdPalletLoadProducts',
+ 'SELECT PLL.[ID], PLL.[PalletLoadID], PLL.[PackageID], PLL.[SalesOrderLineID], ISNULL(SOL.[SalesOrderID], 0) AS [SalesOrderID], PKG.[PalletNo], PRD.[Code] AS [ProductCode], PRD.[LongDescription] AS [ProductDesc], SOL.[QtyShipped] AS [Quantity], UOM.[Code] AS [UOMCode], NULL AS [MfgDate], NULL AS [UseByDate] FROM [WMS_PalletLoadLine] AS PLL LEFT JOIN [WMS_Package] AS PKG ON PKG.[ID] = PLL.[PackageID] LEFT JOIN [SalesOrderLine] AS SOL ON SOL.[ID] = PLL.[SalesOrderLineID] LEFT JOIN [Product] AS PRD ON PRD.[ID] = SOL.[ProductID] LEFT JOIN [ProdAltUOM] AS PAU ON PAU.[ID] = SOL.[ProductUOMID] LEFT JOIN [Param] AS UOM ON UOM.[ID] = PAU.[UOMID] WHERE PLL.[PalletLoadID] = %PalletLoadID% ORDER BY PKG.[PalletNo], PLL.[ID]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A pallet load''s lines: %PalletLoadID% the load.', 'Pallet load products'),
+('grdTripPlanEst',
+ 'SELECT E.[ID], E.[TripPlanID], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [LineTime], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineDate], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineTime], E.[Location], E.[BreakTypeID], E.[BreakLength], DATEADD(MINUTE, CAST(E.[BreakLength] * 60 AS INT), dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag])) AS [EndRestTime], E.[CompliesFlag], E.[CompCompliesFlag], E.[ReasonID], E.[Notes], E.[RuleID], dbo.ConvertFromUTCDate(E.[BreachTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [BreachTime] FROM [TMS_TripPlanEstLine] AS E LEFT JOIN [TimeZone] AS TZ ON TZ.[ID] = %TimeZoneID% WHERE E.[TripPlanID] = %TripPlanID% ORDER BY E.[LineTime]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A trip plan''s planned lines: %TripPlanID% the plan, %TimeZoneID% the driver''s time zone.', 'Trip plan')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
+VALUES ('grdConsignmentItemLine', 'ItemNo', 'Item', '', 1, 50), ('grdConsignmentItemLine', 'Description', 'Description', '', 2, 200),
+       ('grdConsignmentItemLine', 'Barcode', 'Barcode', '', 3, 150), ('grdConsignmentItemLine', 'Weight', 'Weight', 'N2', 4, 80),
+       ('grdConsignmentItemLine', 'Cubic', 'Cubic', 'N3', 5, 80), ('grdConsignmentItemLine', 'LastScanDate', 'Last scan', 'g', 6, 120),
+       ('grdPalletLoadProducts', 'PalletNo', 'Pallet', '', 1, 120), ('grdPalletLoadProducts', 'ProductCode', 'Product', '', 2, 100),
+       ('grdPalletLoadProducts', 'ProductDesc', 'Description', '', 3, 200), ('grdPalletLoadProducts', 'Quantity', 'Quantity', 'N2', 4, 80),
+       ('grdPalletLoadProducts', 'UOMCode', 'UOM', '', 5, 60),
+       ('grdTripPlanEst', 'DispLineDate', 'Date', 'd', 1, 90), ('grdTripPlanEst', 'DispLineTime', 'Time', 't', 2, 60),
+       ('grdTripPlanEst', 'Location', 'Location', '', 3, 200), ('grdTripPlanEst', 'BreakLength', 'Break (hours)', 'N2', 4, 80),
+       ('grdTripPlanEst', 'Notes', 'Notes', '', 5, 200)
+GO
 CREATE TABLE [FMS_BankAccount_ML] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [BankAccountID] INT NOT NULL DEFAULT 0,
@@ -7909,6 +8193,69 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Not
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Notes]) VALUES ('frmCreditorATBListing', 'SELECT [CreditorAgedBalance].[CreditorID], [CreditorAgedBalance].[Balance], [CreditorAgedBalance].[Current], [CreditorAgedBalance].[30Days], [CreditorAgedBalance].[60Days], [CreditorAgedBalance].[90Days], [CreditorAgedBalance].[120Days] FROM (SELECT [Txn].[CreditorID], SUM([Txn].[TransactionAmount]) AS [Balance], SUM(CASE WHEN [Doc].[DocPeriod] > ''%30Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [Current], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%30Days%'' AND [Doc].[DocPeriod] > ''%60Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [30Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%60Days%'' AND [Doc].[DocPeriod] > ''%90Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [60Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%90Days%'' AND [Doc].[DocPeriod] > ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [90Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [120Days] FROM [FMS_CreditorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN (SELECT [T].[DocumentTypeID], [T].[DocumentReferenceID], MIN([P].[GLPeriod]) AS [DocPeriod] FROM [FMS_CreditorTransaction] AS [T] INNER JOIN [FMS_GL_Calendar] AS [P] ON [P].[ID] = [T].[GLPeriodID] GROUP BY [T].[DocumentTypeID], [T].[DocumentReferenceID]) AS [Doc] ON [Doc].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [Doc].[DocumentReferenceID] = [Txn].[DocumentReferenceID] WHERE [TxnPeriod].[GLPeriod] <= ''%Current%'' GROUP BY [Txn].[CreditorID]) AS [CreditorAgedBalance] INNER JOIN [Creditor] ON [Creditor].[ID] = [CreditorAgedBalance].[CreditorID]', '', 'Creditor aged trial balance', 'One row per creditor.')
 GO
+-- The BAS categories (NumField1 holds eBASCategories), the BAS document types (NumField1 holds eBasDocumentType) and
+-- the invoice run types (NumField1 holds eInvoiceRunType); clsBASCategory and clsDebtorBAS_Variables keep their IDs
+-- for the whole process.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G01', 'Total sales', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G02', 'Export sales', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G03', 'Other GST-free sales', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G04', 'Input taxed sales', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G07', 'Adjustments', 7)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G10', 'Capital purchases', 10)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G11', 'Non-capital purchases', 11)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G13', 'Purchases for input taxed sales', 13)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G14', 'Purchases without GST', 14)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G15', 'Private use purchases', 15)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_CATEGORY', 'G18', 'Adjustments on purchases', 18)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'MANUAL', 'Manual BAS', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'DINV', 'Debtor invoice', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'CINV', 'Creditor invoice', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'DADJ', 'Debtor adjustment note', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'CADJ', 'Creditor adjustment note', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'BREX', 'Bank reconciliation extra item', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BAS_DOCUMENT_TYPE', 'PP', 'Prompt payment', 6)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'CONS', 'Consignment', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MINV', 'Manual invoice', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MCRN', 'Manual credit note', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'ALL', 'All invoices', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'WMS', 'Warehouse invoice', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'IMS', 'Inventory invoice', 6)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'SO', 'Sales order', 7)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MQTE', 'Manual quote', 8)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MSINV', 'Manual service invoice', 9)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'PCR', 'Purchase credit', 10)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'MSCRN', 'Manual service credit note', 11)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RUN_TYPE', 'WMSINV', 'Warehouse inventory', 12)
+GO
 -- The supplier invoice types (NumField1 holds e_Creditor_Invoice_Type).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'MAN', 'Manual invoice', 0)
 GO
@@ -7919,6 +8266,79 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'CC', 'Credit card invoice', 4)
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'SRV', 'Service invoice', 5)
+GO
+-- dbo.UpdateDebtorDocumentBalance (clsInvoiceUpdate.AllocateDepositsToInvoice): brings the running balances of one
+-- debtor document's ledger postings up to date, in the order they were recorded: each posting closes at the sum of the
+-- document's postings up to it and opens at that less its own amount.
+CREATE PROCEDURE [dbo].[UpdateDebtorDocumentBalance] @DocumentTypeID INT, @DocumentReferenceID INT
+AS
+BEGIN
+    UPDATE [FMS_DebtorTransaction]
+    SET [ClosingBalanceAmount] = (SELECT SUM([Prior].[TransactionAmount]) FROM [FMS_DebtorTransaction] AS [Prior]
+                                  WHERE [Prior].[DocumentTypeID] = @DocumentTypeID AND [Prior].[DocumentReferenceID] = @DocumentReferenceID
+                                  AND (ISNULL([Prior].[RecordDate], '19000101') < ISNULL([FMS_DebtorTransaction].[RecordDate], '19000101')
+                                       OR (ISNULL([Prior].[RecordDate], '19000101') = ISNULL([FMS_DebtorTransaction].[RecordDate], '19000101')
+                                           AND [Prior].[ID] <= [FMS_DebtorTransaction].[ID])))
+    WHERE [DocumentTypeID] = @DocumentTypeID AND [DocumentReferenceID] = @DocumentReferenceID
+    UPDATE [FMS_DebtorTransaction]
+    SET [OpeningBalanceAmount] = [ClosingBalanceAmount] - [TransactionAmount]
+    WHERE [DocumentTypeID] = @DocumentTypeID AND [DocumentReferenceID] = @DocumentReferenceID
+END
+GO
+-- dbo.GetOpeningBalance (clsGLMonthlyMovement.GetSQL_CurrentBalance): a GL account's opening balance for a GL year,
+-- as the year's movements hold it, in every currency as stored; location 0 takes every location.
+CREATE FUNCTION [dbo].[GetOpeningBalance] (@GLYearID INT, @GLAccountID INT, @GLLocationID INT)
+RETURNS DECIMAL(18,4)
+AS
+BEGIN
+    RETURN ISNULL((SELECT SUM([OpeningBalance]) FROM [FMS_GL_YearlyMovement]
+                   WHERE [GLYearID] = @GLYearID AND [GLAccountID] = @GLAccountID
+                   AND (@GLLocationID = 0 OR [GLLocationID] = @GLLocationID)), 0)
+END
+GO
+-- dbo.GetLocalOpeningBalance (clsGLMonthlyMovement.GetSQL_LocalCurrentBalance): the same in the operating currency, each
+-- currency's opening balance divided by its latest active rate on or before @RateDate (1 when it has none) and rounded to
+-- cents, as the movements beside it are.
+CREATE FUNCTION [dbo].[GetLocalOpeningBalance] (@GLYearID INT, @GLAccountID INT, @GLLocationID INT, @RateDate DATETIME)
+RETURNS DECIMAL(18,4)
+AS
+BEGIN
+    RETURN ISNULL((SELECT SUM(ROUND([Movement].[OpeningBalance]
+                              / ISNULL((SELECT TOP 1 [Rate].[ExchangeRate] FROM [FMS_ExchangeRate] AS [Rate]
+                                        WHERE [Rate].[CurrencyID] = [Movement].[CurrencyID] AND [Rate].[Active] = 1
+                                        AND [Rate].[EffectiveDateTime] <= @RateDate
+                                        ORDER BY [Rate].[EffectiveDateTime] DESC), 1), 2))
+                   FROM [FMS_GL_YearlyMovement] AS [Movement]
+                   WHERE [Movement].[GLYearID] = @GLYearID AND [Movement].[GLAccountID] = @GLAccountID
+                   AND (@GLLocationID = 0 OR [Movement].[GLLocationID] = @GLLocationID)), 0)
+END
+GO
+-- dbo.GetGLAccountBalanceAtDate (clsBankReconciliation.GetAccountBalanceAtDate): a GL account's balance at the end of a
+-- day: the lines on it of every posted journal dated up to that day.
+CREATE FUNCTION [dbo].[GetGLAccountBalanceAtDate] (@GLAccountID INT, @Date DATETIME)
+RETURNS DECIMAL(18,4)
+AS
+BEGIN
+    RETURN ISNULL((SELECT SUM([Line].[Amount]) FROM [FMS_JournalDetail] AS [Line]
+                   INNER JOIN [FMS_JournalHeader] AS [Journal] ON [Journal].[ID] = [Line].[JournalHeaderID]
+                   WHERE [Line].[GL_AccountID] = @GLAccountID AND [Journal].[PostedDate] IS NOT NULL
+                   AND [Journal].[Active] = 1 AND [Journal].[JournalDate] < DATEADD(DAY, 1, @Date)), 0)
+END
+GO
+-- dbo.GetBankAccountBalanceAtDate (clsBankReconciliation.GetAccountBalanceAtDate): a bank account's balance at the end of a
+-- day: its GL account's, at its GL location when it has one.
+CREATE FUNCTION [dbo].[GetBankAccountBalanceAtDate] (@BankAccountID INT, @Date DATETIME)
+RETURNS DECIMAL(18,4)
+AS
+BEGIN
+    RETURN ISNULL((SELECT SUM([Line].[Amount]) FROM [FMS_JournalDetail] AS [Line]
+                   INNER JOIN [FMS_JournalHeader] AS [Journal] ON [Journal].[ID] = [Line].[JournalHeaderID]
+                   INNER JOIN [FMS_BankAccount] AS [Bank] ON [Bank].[GL_AccountID] = [Line].[GL_AccountID]
+                   WHERE [Bank].[ID] = @BankAccountID
+                   AND ([Bank].[GL_LocationID] = 0 OR [Line].[GL_LocationID] = [Bank].[GL_LocationID])
+                   AND [Journal].[PostedDate] IS NOT NULL AND [Journal].[Active] = 1
+                   AND [Journal].[JournalDate] < DATEADD(DAY, 1, @Date)), 0)
+END
 GO
 CREATE TABLE [CompanyParent] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
@@ -8783,6 +9203,36 @@ CREATE TABLE [GM_StockTransactionRequest] (
     [OrderID] INT NOT NULL DEFAULT 0,
     [ConsignmentID] INT NOT NULL DEFAULT 0
 )
+GO
+-- Views the report designer (DWZ) and the forms bind to: the company's details with its addresses and bank account
+-- (CompanyInformation: name, ABN, postal address and phone as one block), the same for the Thai forms, who is
+-- printing (one row per user, with the time), and the sales orders with their customer.
+CREATE VIEW [_ivCompanyInfo] AS
+SELECT [CompanyInfo].[ID], [CompanyInfo].[Name], [CompanyInfo].[TradingName], [CompanyInfo].[ABN]
+     , [CompanyInfo].[TelephoneNo], [CompanyInfo].[FaxNo], [CompanyInfo].[EmailAddress], [CompanyInfo].[WebAddress]
+     , [CompanyInfo].[PostalContact], [CompanyInfo].[OperationContact], [CompanyInfo].[CompBranch]
+     , [PostalAddress].[Address] AS [PostalAddress], [PostalAddress].[Suburb] AS [PostalSuburb], [PostalAddress].[Postcode] AS [PostalPostcode]
+     , [OperationAddress].[Address] AS [OperationAddress], [OperationAddress].[Suburb] AS [OperationSuburb], [OperationAddress].[Postcode] AS [OperationPostcode]
+     , [FMS_BankAccount].[AccountName] AS [BankAccountName], [FMS_BankAccount].[BSBNo] AS [BankBSBNo], [FMS_BankAccount].[AccountNo] AS [BankAccountNo]
+     , ISNULL([CompanyInfo].[Name], '') + CHAR(13) + CHAR(10) + 'ABN ' + ISNULL([CompanyInfo].[ABN], '')
+       + CHAR(13) + CHAR(10) + ISNULL([PostalAddress].[Address], '') + CHAR(13) + CHAR(10) + ISNULL([PostalAddress].[Suburb], '') + ' ' + ISNULL([PostalAddress].[Postcode], '')
+       + CHAR(13) + CHAR(10) + 'Phone ' + ISNULL([CompanyInfo].[TelephoneNo], '') AS [CompanyInformation]
+FROM [CompanyInfo]
+LEFT JOIN [Address] AS [PostalAddress] ON [PostalAddress].[ID] = [CompanyInfo].[PostalAddressID]
+LEFT JOIN [Address] AS [OperationAddress] ON [OperationAddress].[ID] = [CompanyInfo].[OperationAddressID]
+LEFT JOIN [FMS_BankAccount] ON [FMS_BankAccount].[ID] = [CompanyInfo].[BankAccountID]
+GO
+CREATE VIEW [_ivCompanyInfo_Thai] AS
+SELECT * FROM [_ivCompanyInfo]
+GO
+CREATE VIEW [_ivPrintInfo] AS
+SELECT [User].[ID] AS [UserID], [User].[Username], [User].[Name] AS [UserFullName], [User].[Email] AS [UserEmail], GETDATE() AS [PrintDate]
+FROM [User]
+GO
+CREATE VIEW [_ivSales] AS
+SELECT [SalesOrder].*, [Debtor].[DebtorNo], [Debtor].[DebtorName]
+FROM [SalesOrder]
+LEFT JOIN [Debtor] ON [Debtor].[ID] = [SalesOrder].[CustomerID]
 GO
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)
@@ -11237,7 +11687,7 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4)
 GO
 -- Stored statements of purchase orders: an order's lines (the caller appends ORDER BY Order_By), its batches and its extra charges.
-INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product].[ShortDescription], '''') AS [ProductShortDesc], '''' AS [ManufactJobCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderBatches', 'SELECT [PurchaseOrderBatchDetail].* FROM [PurchaseOrderBatchDetail] WHERE [PurchaseOrderBatchDetail].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderBatchDetail].[PurchaseOrderLineID], [PurchaseOrderBatchDetail].[ID]', '', 'Purchase order batches')
 GO
@@ -12198,5 +12648,45 @@ GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_CRM_NOTES',
     'SELECT * FROM (SELECT N.[ID], N.[TxnNo], N.[TxnDate], N.[Contact], N.[Reference], N.[Detail], N.[FollowupDate], N.[NextDueDate], ISNULL(A.[Name], '''') AS [AssignedTo], ISNULL(M.[Name], '''') AS [Manager] FROM [CRM_Notes] N LEFT JOIN [User] A ON A.[ID] = N.[AssignedToUserID] LEFT JOIN [User] M ON M.[ID] = N.[ManagerID]) AS [CRM_Notes]',
     'CRM note mail merge')
+GO
+-- The grid of a purchase order's lab tests (clsPurchaseOrderLabTest), which its printout lays out. -- shared with orders
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('grdPurchaseOrder_LabTest',
+    'SELECT T.[ID], T.[PurchaseOrderLineID], T.[TestID], ISNULL(P.[Code], '''') AS [TestCode], ISNULL(P.[ShortDescription], '''') AS [TestDesc], T.[QtyOrdered], T.[QtyReceived], T.[UnitCost], T.[ExtCost], T.[TaxID], T.[TaxAmount], T.[LineTotal], T.[Notes] FROM [PurchaseOrderLabTest] T INNER JOIN [PurchaseOrderLine] POL ON POL.[ID] = T.[PurchaseOrderLineID] LEFT JOIN [Product] P ON P.[ID] = T.[TestID] WHERE POL.[PurchaseOrderID] = %PurchaseOrderID%',
+    'Purchase order lab tests')
+GO
+-- The e-mail log header's status from its lines' statuses (EMAILLOGDETAIL_STATUS NumField1: 1 sent, 2 resent,
+-- 6 completed by hand, 9 cancelled are done; 4 pending, 7 created, 8 web pending, 11 scheduled are waiting;
+-- 3 resend failed, 5 send failed, 10 build failed have failed). Every line done gives Complete (EMAILLOG_STATUS 3);
+-- every line waiting, or no line, Pending (1); some waiting and some not, In progress (2); every line failed,
+-- Fail (4); done and failed lines only, Incomplete (5).
+CREATE PROCEDURE [dbo].[UpdateEmailLogHeaderStatus] @EmailLogHeaderID INT
+AS
+BEGIN
+    UPDATE [EmailLogHeader]
+    SET [StatusID] = ISNULL((SELECT TOP 1 [HS].[ID] FROM [Param] [HS]
+                             WHERE [HS].[Param] = 'EMAILLOG_STATUS'
+                               AND [HS].[NumField1] = (SELECT CASE
+                                      WHEN COUNT(*) = 0 THEN 1
+                                      WHEN SUM(CASE WHEN [LS].[NumField1] IN (1, 2, 6, 9) THEN 1 ELSE 0 END) = COUNT(*) THEN 3
+                                      WHEN SUM(CASE WHEN [LS].[NumField1] IN (4, 7, 8, 11) THEN 1 ELSE 0 END) = COUNT(*) THEN 1
+                                      WHEN SUM(CASE WHEN [LS].[NumField1] IN (4, 7, 8, 11) THEN 1 ELSE 0 END) > 0 THEN 2
+                                      WHEN SUM(CASE WHEN [LS].[NumField1] IN (3, 5, 10) THEN 1 ELSE 0 END) = COUNT(*) THEN 4
+                                      ELSE 5 END
+                                   FROM [EmailLogLines] [L]
+                                   LEFT JOIN [Param] [LS] ON [LS].[ID] = [L].[StatusID]
+                                   WHERE [L].[HeaderID] = @EmailLogHeaderID)
+                             ORDER BY [HS].[ID]), [StatusID]),
+        [LastUpdated] = GETDATE()
+    WHERE [ID] = @EmailLogHeaderID
+END
+GO
+-- The same for the header of one e-mail log line.
+CREATE PROCEDURE [dbo].[UpdateEmailLogHeaderStatus_ByLineID] @EmailLogLineID INT
+AS
+BEGIN
+    DECLARE @EmailLogHeaderID INT
+    SELECT @EmailLogHeaderID = [HeaderID] FROM [EmailLogLines] WHERE [ID] = @EmailLogLineID
+    EXEC [dbo].[UpdateEmailLogHeaderStatus] @EmailLogHeaderID
+END
 GO
 -- ==== End of the schema ====

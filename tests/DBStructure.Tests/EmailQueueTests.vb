@@ -8,7 +8,10 @@ Public Class EmailQueueTests
     Private Shared Function AddEnumParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iEnum As Integer, Optional sTextField1 As String = "") As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1]) VALUES (@Param, @Code, @Code, @Enum, @Text)",
                                                        New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Enum", iEnum}, {"@Text", sTextField1}}))
-        Return typConnection.dbcConnector.Identity
+        Dim lID As Long = typConnection.dbcConnector.Identity
+        ' A line status's Value holds its ID, which the status updates write into the line.
+        If sParam = "EMAILLOGDETAIL_STATUS" Then Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @ID", New Hashtable From {{"@ID", lID}}))
+        Return lID
     End Function
 
     ''' <summary>The statuses and numbering of the queue, and the EMAIL_TEMPLATE folder holding the template file of the given template ID.</summary>
@@ -79,6 +82,58 @@ Public Class EmailQueueTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         File.Delete(sFile)
         File.Delete(sFile & ".copy")
+    End Sub
+
+    <Fact>
+    Public Sub SmsTemplateIsSavedAndADocumentsSmsIsLoggedOnceWithItsLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPendingID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim lTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CONSIGNMENT", EnumEmailAndExportType.Consignment_ForDebtor)
+        Dim typTemplate As New cls_SMSTemplate With {.TemplateName = "Delivery", .TemplateForID = lTypeID, .Message = "Your goods <<CONNOTE>> are on their way", .SMSSetupID = 2}
+
+        Assert.True(clsSMSTemplate.InsertSMSTemplate(typTemplate, typConnection))
+        Dim typReadTemplate As cls_SMSTemplate = clsSMSTemplate.GetSMSTemplate(" WHERE [TemplateName] = 'Delivery'", typConnection)
+        Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_ForDebtor, 42, typConnection, 7))
+        Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_ForDebtor, 42, typConnection, 7))
+        Dim typLog As cls_SMSLog = clsSMSLog.GetSMSLog(" WHERE [DocumentID] = 42", typConnection)
+        Assert.True(clsSMSLogLine.InsertSMSLogLine(New cls_SMSLogLine With {.SMSLogID = typLog.ID, .TelephoneNo = "0400 000 000", .StatusID = lPendingID, .AttemptNumber = 1}, typConnection))
+        Dim typLine As cls_SMSLogLine = clsSMSLogLine.GetSMSLogLine(" WHERE [SMSLogID] = " & typLog.ID, typConnection)
+
+        Assert.Equal("Your goods <<CONNOTE>> are on their way", typReadTemplate.Message)
+        Assert.True(clsSMSTemplate.SMSTemplateExistsForType(lTypeID, typConnection))
+        Assert.False(clsSMSTemplate.IsExist_TemplateFor(lTypeID, typReadTemplate.ID, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [SMSLog]").Tables(0).Rows.Count)
+        Assert.Equal(lTypeID, typLog.DocumentTypeID)
+        Assert.Equal(lPendingID, typLog.StatusID)
+        Assert.Equal("0400 000 000", typLine.TelephoneNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub HeaderIsCompleteOnceEveryLineIsCompletedOrCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        PrepareQueue(typConnection)
+        Dim lCompleteID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "COMPLETE", EnumEmailLogStatus.Complete)
+        Dim lInProgressID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "IN_PROGRESS", EnumEmailLogStatus.InProgress)
+        For Each eStatus In {EnumEmailLogDetailStatus.Manual_Complete, EnumEmailLogDetailStatus.Cancel}
+            AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", eStatus.ToString.ToUpper, eStatus)
+        Next
+        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
+        Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42"))
+        Dim lHeaderID As Long = CLng(db.GetDataSet("SELECT [ID] FROM [EmailLogHeader]").Tables(0).Rows(0)(0))
+        Dim lLineID As Long = CLng(db.GetDataSet("SELECT [ID] FROM [EmailLogLines]").Tables(0).Rows(0)(0))
+        Assert.True(db.ExecSQL("INSERT INTO [EmailLogLines] ([HeaderID], [RefID], [RefNo], [StatusID]) SELECT [HeaderID], 43, 'INV-43', [StatusID] FROM [EmailLogLines] WHERE [ID] = @ID", New Hashtable From {{"@ID", lLineID}}))
+        Dim lSecondLineID As Long = db.Identity
+        Dim objLog As New clsEmailLog(typConnection)
+        Dim fnHeaderStatus = Function() CLng(db.GetDataSet("SELECT [StatusID] FROM [EmailLogHeader]").Tables(0).Rows(0)(0))
+
+        Assert.True(objLog.ManuallyComplete_EmailLog(lLineID))
+        Assert.Equal(lInProgressID, fnHeaderStatus())
+        Assert.True(objLog.CancelEmail(lSecondLineID))
+        Assert.Equal(lCompleteID, fnHeaderStatus())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class

@@ -26,19 +26,30 @@ Public Module TestDatabase
 
     Private _sTemplateFile As String
 
-    ' Under Mono, System.Web's first use (HttpUtility.HtmlEncode, which the print jobs call) puts the
-    ' web configuration system in ConfigurationManager's place, and that one lacks this assembly's
-    ' settings (SqlServerProvider); Connect puts the client one, kept here, back.
-    Private ReadOnly _fldConfigSystem As Reflection.FieldInfo = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-    Private ReadOnly _objClientConfigSystem As Object = If(_fldConfigSystem Is Nothing, Nothing, _fldConfigSystem.GetValue(Nothing))
-
     ''' <summary>A new database file made from db/schema.sql: a copy of the one built for the first test of the run.</summary>
     Public Function CreateDatabase() As String
-        If _sTemplateFile Is Nothing Then _sTemplateFile = BuildDatabase()
+        If _sTemplateFile Is Nothing Then
+            _sTemplateFile = BuildDatabase()
+            KeepAppConfig()
+        End If
         Dim sFile As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".db")
         File.Copy(_sTemplateFile, sFile)
         Return sFile
     End Function
+
+    ''' <summary>
+    ''' Mono's System.Web, on its first use (the printouts' HttpUtility), puts its own configuration
+    ''' system in place of the process's, which no longer reads this assembly's App.config, so the
+    ''' provider setting would be lost for every later test. System.Web is made to switch here, once,
+    ''' and the process's own configuration system is put back.
+    ''' </summary>
+    Private Sub KeepAppConfig()
+        Dim fldSystem As Reflection.FieldInfo = GetType(ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        If fldSystem Is Nothing Then Return
+        Dim objOwn As Object = fldSystem.GetValue(Nothing)
+        System.Web.HttpUtility.HtmlEncode("")
+        fldSystem.SetValue(Nothing, objOwn)
+    End Sub
 
     ''' <summary>Makes a new database file from db/schema.sql, one GO-separated batch at a time, and returns its path.</summary>
     Private Function BuildDatabase() As String
@@ -63,7 +74,6 @@ Public Module TestDatabase
     ''' processor and parameters as the suite's programs do, with message boxes suppressed.
     ''' </summary>
     Public Function Connect(Optional ByVal sDatabaseFile As String = Nothing) As clsConnectionVars
-        If _objClientConfigSystem IsNot Nothing Then _fldConfigSystem.SetValue(Nothing, _objClientConfigSystem)
         Dim dbcConnector As New DBConnector.SQLServer
         If Not dbcConnector.OpenConnection("localhost", "", If(sDatabaseFile, CreateDatabase()), "", "") Then Throw dbcConnector.GetErrorException()
         Dim chlHandler As New CentralHandlerLibrary.Handler("DBStructure.Tests", True, 15000, False, Path.Combine(Path.GetTempPath(), "DBStructure.Tests.log"), "1.0")
