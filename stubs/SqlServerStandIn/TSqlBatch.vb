@@ -2,7 +2,7 @@
 ' IF ... [ELSE ...] and BEGIN ... END for the command to choose a branch, and rewrites, in each statement, only what
 ' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM or with a join, IDENTITY columns, date parts,
 ' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, SYS.TABLES, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
-' list, + joining text, UPDATE ... FROM that names its target again, with a join, only an alias or an alias as its target,
+' list, + joining text, UPDATE ... SET [T.]c ... FROM and DELETE a FROM that name the target in the FROM (by the table or an alias),
 ' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
 ' CROSS / OUTER APPLY, FOR XML PATH(''), variables set inside a statement, the database's functions and EXEC of its
 ' procedures (TSqlRoutines)). SQLite runs the result.
@@ -558,16 +558,64 @@ Friend Module TSqlBatch
         Return st
     End Function
 
+    Private ReadOnly _FromEnds As String() = {"WHERE", "GROUP", "ORDER", "OPTION", "HAVING", "UNION"}
+    Private ReadOnly _NotAliases As String() = {"INNER", "LEFT", "RIGHT", "FULL", "OUTER", "CROSS", "JOIN", "ON", "WHERE", "GROUP", "ORDER", "OPTION", "HAVING", "UNION"}
+
     ''' <summary>
-    ''' UPDATE a SET [a.]c = x, ... FROM T [AS] a ... [WHERE ...]: the target is the alias of a table of the FROM,
-    ''' which SQLite's UPDATE can't name. So the new values are worked out for each row of T over the whole
-    ''' FROM, and set by rowid: UPDATE T SET c = __u.c1 FROM (SELECT a.rowid AS __rowid, x AS c1, ... FROM T [AS] a
-    ''' ... [WHERE ...]) AS __u WHERE T.rowid = __u.__rowid. True where it rewrote the statement.
+    ''' The row source that an UPDATE's or DELETE's target names in the FROM from iFrom, outside parentheses: the
+    ''' table whose alias it is (UPDATE a ... FROM T [AS] a), or the table itself, by its alias where it has one
+    ''' (UPDATE T ... FROM X JOIN T [AS] a). False where the FROM names it nowhere.
     ''' </summary>
-    Private Function RewriteUpdateOfAlias(lst As List(Of Token), iUpdate As Integer) As Boolean
+    Private Function FindTargetInFrom(lst As List(Of Token), iFrom As Integer, sTarget As String, ByRef sTable As String, ByRef sRef As String) As Boolean
+        Dim iDepth As Integer = 0
+        ' Parentheses around joins (FROM (T JOIN X ON c)) hide nothing; those of a subquery or a call do.
+        Dim stkCounted As New Stack(Of Boolean)
+        For j As Integer = iFrom + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then
+                Dim iBeforeParen = PrevSignificant(lst, j)
+                Dim iInside = NextSignificant(lst, j)
+                Dim bGroup As Boolean = iDepth = 0 AndAlso (lst(iBeforeParen).IsWord("FROM", "JOIN") OrElse lst(iBeforeParen).IsSymbol("(")) AndAlso
+                                        iInside >= 0 AndAlso Not lst(iInside).IsWord("SELECT", "WITH")
+                stkCounted.Push(Not bGroup)
+                If Not bGroup Then iDepth += 1
+            End If
+            If lst(j).IsSymbol(")") Then
+                If stkCounted.Count = 0 Then Exit For
+                If stkCounted.Pop() Then iDepth -= 1
+            End If
+            If iDepth < 0 OrElse (iDepth = 0 AndAlso lst(j).IsWord(_FromEnds)) Then Exit For
+            If iDepth <> 0 OrElse (lst(j).Kind <> TokenKind.Word AndAlso lst(j).Kind <> TokenKind.Name) Then Continue For
+            If Not String.Equals(TSqlRoutines.PlainName(lst(j).Text), sTarget, StringComparison.OrdinalIgnoreCase) Then Continue For
+            Dim iBefore = PrevSignificant(lst, j)
+            If lst(iBefore).IsWord("FROM", "JOIN") OrElse lst(iBefore).IsSymbol(",") OrElse lst(iBefore).IsSymbol("(") Then
+                sTable = lst(j).Text
+                sRef = sTable
+                Dim iAlias = NextSignificant(lst, j)
+                If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = NextSignificant(lst, iAlias)
+                If iAlias >= 0 AndAlso (lst(iAlias).Kind = TokenKind.Name OrElse (lst(iAlias).Kind = TokenKind.Word AndAlso Not lst(iAlias).IsWord(_NotAliases))) Then sRef = lst(iAlias).Text
+                Return True
+            End If
+            If lst(iBefore).IsWord("AS") Then iBefore = PrevSignificant(lst, iBefore)
+            If (lst(iBefore).Kind = TokenKind.Name OrElse lst(iBefore).Kind = TokenKind.Word) AndAlso Not lst(iBefore).IsWord(_NotTerms) Then
+                sTable = lst(iBefore).Text
+                sRef = lst(j).Text
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' UPDATE T SET [T.]c = x, ... FROM ... [WHERE ...]. SQLite's SET names a column alone, and its UPDATE ... FROM
+    ''' may not name the target again. So, where the FROM names the target (its alias, or the table itself), the new
+    ''' values are worked out for each row over the whole FROM and set by rowid:
+    ''' UPDATE T SET c = __u.[__value0] FROM (SELECT a.rowid AS __rowid, x AS [__value0], ... FROM ... T [AS] a ...
+    ''' [WHERE ...]) AS __u WHERE T.rowid = __u.__rowid. A FROM that leaves the target out is SQLite's own.
+    ''' </summary>
+    Private Sub RewriteUpdateFrom(lst As List(Of Token), iUpdate As Integer)
         Dim iTarget = NextSignificant(lst, iUpdate)
-        Dim iSet = NextSignificant(lst, iTarget)
-        If iTarget < 0 OrElse iSet < 0 OrElse Not lst(iSet).IsWord("SET") Then Return False
+        Dim iSet = If(iTarget >= 0, NextSignificant(lst, iTarget), -1)
+        If iSet < 0 OrElse Not lst(iSet).IsWord("SET") Then Exit Sub
         Dim sTarget As String = TSqlRoutines.PlainName(lst(iTarget).Text)
         Dim iFrom As Integer = -1, iDepth As Integer = 0
         For j As Integer = iSet + 1 To lst.Count - 1
@@ -575,23 +623,9 @@ Friend Module TSqlBatch
             If lst(j).IsSymbol(")") Then iDepth -= 1
             If iDepth = 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j : Exit For
         Next
-        If iFrom < 0 Then Return False
-        ' The table that the alias names, at the FROM's own depth.
-        Dim sTable As String = Nothing
-        iDepth = 0
-        For j As Integer = iFrom + 1 To lst.Count - 1
-            If lst(j).IsSymbol("(") Then iDepth += 1
-            If lst(j).IsSymbol(")") Then iDepth -= 1
-            If iDepth <> 0 OrElse Not String.Equals(TSqlRoutines.PlainName(lst(j).Text), sTarget, StringComparison.OrdinalIgnoreCase) Then Continue For
-            If lst(j).Kind <> TokenKind.Word AndAlso lst(j).Kind <> TokenKind.Name Then Continue For
-            Dim iTable = PrevSignificant(lst, j)
-            If lst(iTable).IsWord("AS") Then iTable = PrevSignificant(lst, iTable)
-            If (lst(iTable).Kind = TokenKind.Name OrElse lst(iTable).Kind = TokenKind.Word) AndAlso Not lst(iTable).IsWord(_NotTerms) AndAlso Not lst(iTable).IsWord("FROM") Then
-                sTable = lst(iTable).Text
-                Exit For
-            End If
-        Next
-        If sTable Is Nothing Then Return False
+        If iFrom < 0 Then Exit Sub
+        Dim sTable As String = Nothing, sRef As String = Nothing
+        If Not FindTargetInFrom(lst, iFrom, sTarget, sTable, sRef) Then Exit Sub
 
         Dim lstNew As New List(Of Token)
         Dim lstValues As New List(Of Token)
@@ -606,145 +640,31 @@ Friend Module TSqlBatch
             k += 1
         Next
         lstNew.InsertRange(0, Tokenize(" SET "))
-        lstNew.AddRange(Tokenize(" FROM (SELECT " & lst(iTarget).Text & ".rowid AS __rowid"))
+        lstNew.AddRange(Tokenize(" FROM (SELECT " & sRef & ".rowid AS __rowid"))
         lstNew.AddRange(lstValues)
         lstNew.AddRange(lst.GetRange(iFrom, lst.Count - iFrom))
         lstNew.AddRange(Tokenize(") AS __u WHERE " & sTable & ".rowid = __u.__rowid"))
         lst.RemoveRange(iTarget, lst.Count - iTarget)
         lst.Add(New Token(TokenKind.Name, sTable))
         lst.AddRange(lstNew)
-        Return True
-    End Function
-
-    ''' <summary>
-    ''' UPDATE T SET ... FROM [(]T [INNER|LEFT] JOIN X ON c ...[)] or FROM X [[INNER] JOIN Y ON d ...] [INNER] JOIN T ON c (X may be (SELECT ...) [AS] x): SQLite's UPDATE ... FROM
-    ''' may not name the target again, so T and its join words leave the FROM (which keeps X) and c joins the WHERE.
-    ''' </summary>
-    Private Sub RewriteUpdateFrom(lst As List(Of Token), iUpdate As Integer)
-        If RewriteUpdateOfAlias(lst, iUpdate) Then Exit Sub
-        Dim iTarget = NextSignificant(lst, iUpdate)
-        If iTarget < 0 Then Exit Sub
-        Dim sTarget As String = lst(iTarget).Text.Trim("["c, "]"c, """"c)
-        ' The FROM and WHERE outside parentheses.
-        Dim iFrom As Integer = -1, iWhere As Integer = -1, iDepth As Integer = 0
-        For j As Integer = iTarget + 1 To lst.Count - 1
-            If lst(j).IsSymbol("(") Then iDepth += 1
-            If lst(j).IsSymbol(")") Then iDepth -= 1
-            If iDepth = 0 AndAlso iFrom < 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j
-            If iDepth = 0 AndAlso iFrom >= 0 AndAlso lst(j).IsWord("WHERE") Then iWhere = j : Exit For
-        Next
-        If iFrom < 0 Then Exit Sub
-        Dim iSource = NextSignificant(lst, iFrom)
-        ' FROM (T JOIN X ON c): the parentheses around the whole join go first.
-        If iSource >= 0 AndAlso lst(iSource).IsSymbol("(") AndAlso NextSignificant(lst, iSource) >= 0 AndAlso
-           String.Equals(lst(NextSignificant(lst, iSource)).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
-            Dim iClose = MatchingParen(lst, iSource)
-            If NextSignificant(lst, iClose) = iWhere Then
-                lst(iClose) = New Token(TokenKind.Space, " ")
-                lst(iSource) = New Token(TokenKind.Space, " ")
-                iSource = NextSignificant(lst, iFrom)
-            End If
-        End If
-        If iSource < 0 Then Exit Sub
-        ' FROM T [AS] a with no join: SQLite names the alias on the target instead (UPDATE T AS a SET ... WHERE).
-        If String.Equals(lst(iSource).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
-            Dim iAlias = NextSignificant(lst, iSource)
-            If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = NextSignificant(lst, iAlias)
-            If iAlias = iWhere Then
-                lst.RemoveRange(iFrom, iSource - iFrom + 1)
-                Exit Sub
-            End If
-            If (lst(iAlias).Kind = TokenKind.Word OrElse lst(iAlias).Kind = TokenKind.Name) AndAlso Not lst(iAlias).IsWord("INNER", "LEFT", "OUTER", "JOIN", "CROSS") AndAlso
-               NextSignificant(lst, iAlias) = iWhere Then
-                Dim sAlias As String = lst(iAlias).Text
-                lst.RemoveRange(iFrom, iAlias - iFrom + 1)
-                lst.Insert(iTarget + 1, New Token(TokenKind.Space, " AS " & sAlias & " "))
-                Exit Sub
-            End If
-        End If
-        Dim iCutFrom As Integer = iSource
-        ' FROM (SELECT ...) [AS] x JOIN T ON c: the derived table and its alias stand as X.
-        Dim iSourceEnd As Integer = iSource
-        If lst(iSource).IsSymbol("(") AndAlso MatchingParen(lst, iSource) > iSource Then
-            iSourceEnd = MatchingParen(lst, iSource)
-            Dim iAfter = NextSignificant(lst, iSourceEnd)
-            If iAfter >= 0 AndAlso lst(iAfter).IsWord("AS") Then iAfter = NextSignificant(lst, iAfter)
-            If iAfter >= 0 AndAlso (lst(iAfter).Kind = TokenKind.Word OrElse lst(iAfter).Kind = TokenKind.Name) AndAlso Not lst(iAfter).IsWord("INNER", "LEFT", "OUTER", "JOIN", "CROSS") Then iSourceEnd = iAfter
-        End If
-        Dim iJoin = NextSignificant(lst, iSourceEnd)
-        While iJoin >= 0 AndAlso lst(iJoin).IsWord("INNER", "LEFT", "OUTER")
-            iJoin = NextSignificant(lst, iJoin)
-        End While
-        If iJoin < 0 OrElse Not lst(iJoin).IsWord("JOIN") Then Exit Sub
-        If Not String.Equals(lst(iSource).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
-            ' FROM X [INNER] JOIN T ON c: T and its join words leave the FROM instead (which keeps X).
-            iCutFrom = NextSignificant(lst, iSourceEnd)
-            iJoin = NextSignificant(lst, iJoin)
-            ' FROM X JOIN Y ON c1 JOIN T ON c2: the joins before T's stay in the FROM.
-            While iJoin >= 0 AndAlso Not String.Equals(lst(iJoin).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase)
-                Dim iNext As Integer = -1, iJoinDepth As Integer = 0
-                For j As Integer = iJoin + 1 To If(iWhere >= 0, iWhere - 1, lst.Count - 1)
-                    If lst(j).IsSymbol("(") Then iJoinDepth += 1
-                    If lst(j).IsSymbol(")") Then iJoinDepth -= 1
-                    If iJoinDepth = 0 AndAlso lst(j).IsWord("INNER", "LEFT", "JOIN") Then iNext = j : Exit For
-                Next
-                If iNext < 0 Then Exit Sub
-                iCutFrom = iNext
-                iJoin = iNext
-                While iJoin >= 0 AndAlso lst(iJoin).IsWord("INNER", "LEFT", "OUTER")
-                    iJoin = NextSignificant(lst, iJoin)
-                End While
-                If iJoin < 0 OrElse Not lst(iJoin).IsWord("JOIN") Then Exit Sub
-                iJoin = NextSignificant(lst, iJoin)
-            End While
-            If iJoin < 0 Then Exit Sub
-            If NextSignificant(lst, iJoin) < 0 OrElse Not lst(NextSignificant(lst, iJoin)).IsWord("ON") Then Exit Sub
-        End If
-        ' The ON of that join runs to the next join word, the WHERE, or the end.
-        Dim iOn As Integer = -1, iOnEnd As Integer = If(iWhere >= 0, iWhere - 1, lst.Count - 1)
-        iDepth = 0
-        For j As Integer = iJoin + 1 To If(iWhere >= 0, iWhere - 1, lst.Count - 1)
-            If lst(j).IsSymbol("(") Then iDepth += 1
-            If lst(j).IsSymbol(")") Then iDepth -= 1
-            If iDepth = 0 AndAlso iOn < 0 AndAlso lst(j).IsWord("ON") Then iOn = j : Continue For
-            If iDepth = 0 AndAlso iOn >= 0 AndAlso lst(j).IsWord("INNER", "LEFT", "RIGHT", "CROSS", "JOIN", "FULL") Then iOnEnd = j - 1 : Exit For
-        Next
-        If iOn < 0 Then Exit Sub
-        Dim lstCondition As List(Of Token) = lst.GetRange(iOn + 1, iOnEnd - iOn)
-        If iWhere >= 0 Then
-            lstCondition.Insert(0, New Token(TokenKind.Symbol, "("))
-            lstCondition.Add(New Token(TokenKind.Symbol, ")"))
-            lstCondition.Add(New Token(TokenKind.Word, " AND "))
-            lst.InsertRange(iWhere + 1, lstCondition)
-            lst.RemoveRange(iOn, iOnEnd - iOn + 1)
-        Else
-            lst.RemoveRange(iOn, iOnEnd - iOn + 1)
-            lstCondition.Insert(0, New Token(TokenKind.Word, " WHERE "))
-            lstCondition.Add(New Token(TokenKind.Space, " "))
-            lst.InsertRange(iOn, lstCondition)
-        End If
-        lst.RemoveRange(iCutFrom, iJoin - iCutFrom + 1)
     End Sub
 
-    ''' <summary>Splits tokens iFrom..iTo at the commas outside parentheses.</summary>
     ''' <summary>
-    ''' DELETE a FROM T [a] JOIN X ON c WHERE w: SQLite's DELETE takes one table, so the rows go by
-    ''' rowid: DELETE FROM T WHERE rowid IN (SELECT a.rowid FROM T [a] JOIN X ON c WHERE w).
+    ''' DELETE a FROM ... T [AS] a ... [WHERE w] (or DELETE T FROM ... T [AS a] ...): SQLite's DELETE takes one table,
+    ''' so the rows go by rowid: DELETE FROM T WHERE rowid IN (SELECT a.rowid FROM ... [WHERE w]).
     ''' </summary>
     Private Sub RewriteDeleteFrom(lst As List(Of Token), iDelete As Integer)
         Dim iTarget = NextSignificant(lst, iDelete)
         If iTarget < 0 OrElse lst(iTarget).IsWord("FROM") OrElse Not (lst(iTarget).Kind = TokenKind.Name OrElse lst(iTarget).Kind = TokenKind.Word) Then Return
         Dim iFrom = NextSignificant(lst, iTarget)
         If iFrom < 0 OrElse Not lst(iFrom).IsWord("FROM") Then Return
-        Dim iTable = NextSignificant(lst, iFrom)
-        If iTable < 0 Then Return
-        Dim sTable As String = lst(iTable).Text
-        Dim sTarget As String = lst(iTarget).Text
+        Dim sTable As String = lst(iTarget).Text, sRef As String = lst(iTarget).Text
+        FindTargetInFrom(lst, iFrom, TSqlRoutines.PlainName(lst(iTarget).Text), sTable, sRef)
         Dim sRest As String = Join(lst, iFrom + 1, lst.Count - 1)
         lst.RemoveRange(iDelete, lst.Count - iDelete)
-        lst.AddRange(Tokenize("DELETE FROM " & sTable & " WHERE rowid IN (SELECT " & sTarget & ".rowid FROM " & sRest & ")"))
+        lst.AddRange(Tokenize("DELETE FROM " & sTable & " WHERE rowid IN (SELECT " & sRef & ".rowid FROM " & sRest & ")"))
     End Sub
-
+    ''' <summary>Splits tokens iFrom..iTo at the commas outside parentheses.</summary>
     Friend Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
         Dim lstResult As New List(Of List(Of Token))
         Dim lstPart As New List(Of Token)

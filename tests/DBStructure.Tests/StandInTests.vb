@@ -208,4 +208,100 @@ Public Class StandInTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ClientPreferencesListingNamesTheServerAndItsDatabase()
+        ' The dialog's Load reads SELECT SERVERPROPERTY('servername').
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Using frm As New frmClientPreferencesListing(typConnection)
+            frm.Mode = ICS_Enums.enumFormOpeningMode.NormalMode
+            frm.Show()
+            Dim sLabel As String = frm.Controls.Find("lblSQLIsolationInUse", True)(0).Text
+            Assert.StartsWith("DB Server " & Environment.MachineName & ", using ", sLabel)
+            Assert.EndsWith(" in database " & typConnection.dbcConnector.DatabaseName, sLabel)
+        End Using
+        ' Load reported nothing (the listing's grid statement, SQL_Statements 'frmClientPreferencesListing', is still to write).
+        Assert.DoesNotContain("_Load:", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestWarnsOfDangerousGoodsThatMayNotTravelTogether()
+        ' Both checks fill a table variable (DECLARE @t AS TABLE, INSERT INTO @t SELECT ...) and read it in IN (SELECT ... FROM @t).
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lFlammableID As Long = AddParam(typConnection, "DG_CLASS", "3", 0)
+        Dim lCorrosiveID As Long = AddParam(typConnection, "DG_CLASS", "8", 0)
+        Dim lToxicID As Long = AddParam(typConnection, "DG_CLASS", "6", 0)
+        Dim sLine As String = "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [DGClassID], [DGUNIDNumber]) VALUES (@ConsignmentID, @ClassID, @UNID)"
+        ' On the manifest: consignment 1, class 3, UN1203. Planned for it: consignment 2, class 8, UN1789.
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@ConsignmentID", 1}, {"@ClassID", lFlammableID}, {"@UNID", "1203"}}))
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@ConsignmentID", 2}, {"@ClassID", lCorrosiveID}, {"@UNID", "1789"}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (5, 1)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID]) VALUES (2)"))
+        Dim lPlanningID As Long = dbc.Identity
+        Dim sMatrix As String = "INSERT INTO [TMS_DGMatrix] ([DGClassID1], [DGClassID2], [DGUNIDNumber1], [DGUNIDNumber2]) VALUES (@Class1, @Class2, @UNID1, @UNID2)"
+        Assert.True(dbc.ExecSQL(sMatrix, New Hashtable From {{"@Class1", lFlammableID}, {"@Class2", lCorrosiveID}, {"@UNID1", "1203"}, {"@UNID2", "1789"}}))
+        Assert.True(dbc.ExecSQL(sMatrix, New Hashtable From {{"@Class1", lFlammableID}, {"@Class2", lToxicID}, {"@UNID1", "1203"}, {"@UNID2", "2810"}}))
+
+        ' The handler answers each question with its default, Yes: the consignment may still go on.
+        Assert.True(clsDGMatrix.ValidateAddConsignmentsToManifest(New List(Of Long) From {lPlanningID}, 5, typConnection))
+
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory()
+        Assert.Contains("clsDGMatrix_1: 3" & vbTab & "8" & vbNewLine, sHistory)
+        Assert.Contains("clsDGMatrix_2: 1203" & vbTab & "1789" & vbNewLine, sHistory)
+        Assert.DoesNotContain("2810", sHistory)
+    End Sub
+
+    <Fact>
+    Public Sub PickupPutOnAnActiveManifestMovesOnToANewPlanningRow()
+        ' The new planning rows' IDs go into a table variable (INSERT ... OUTPUT INSERTED.ID INTO @NewID SELECT ...),
+        ' and the manifest line takes its row from it (UPDATE [MTRK] SET ... FROM @NewID AS NewID INNER JOIN ...).
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lDepotLocationID As Long = AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
+        Dim lPickupID As Long = AddParam(typConnection, "TRACKING_STATUS", "PICKUP", e_TrackingStatus.Pickup)
+        Dim lProposedID As Long = AddParam(typConnection, "TRACKING_STATUS", "PROPOSED", e_TrackingStatus.Proposed)
+        Dim lPickedUpID As Long = AddParam(typConnection, "TRACKING_STATUS", "PICKEDUP", e_TrackingStatus.PickedUp)
+        Dim lCompletedID As Long = AddParam(typConnection, "TRACKING_STATUS", "COMPLETED", e_TrackingStatus.Completed)
+        AddParam(typConnection, "TRACKING_STATUS", "SCHEDULED", e_TrackingStatus.Scheduled)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber], [FromDepotID], [ToDepotID]) VALUES ('M1', 2, 4)"))
+        Dim lManifestID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [DirectDeliveryFlag]) VALUES ('CN000001', 0)"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [StatusID], [InActualFlag]) VALUES (@ConsignmentID, @StatusID, 1)", New Hashtable From {{"@ConsignmentID", lConsignmentID}, {"@StatusID", lPickupID}}))
+        Dim lPlanningID As Long = dbc.Identity
+
+        Assert.True(clsTMS_Manifest.SetConsignmentToActiveManifest(1, lPlanningID, lManifestID, 0, e_ManifestType.Pickup, New clsTrackingParams(typConnection), typConnection))
+
+        Dim dtbPlanning As DataTable = dbc.GetDataTable("SELECT [ID], [StatusID], [LocationReferenceTypeID], [LocationReferenceID], [InProposedFlag], [OutActualFlag] FROM [TMS_ConsignmentPlanning] ORDER BY [ID]")
+        Assert.Equal(String.Join("|", lPlanningID, lCompletedID, 0, 0, 0, 1) & ";" & String.Join("|", lPlanningID + 1, lProposedID, lDepotLocationID, 4, 1, 0), Rows(dtbPlanning))
+        Assert.Equal(String.Join("|", lPlanningID, lPlanningID + 1, lPickedUpID), Rows(dbc.GetDataTable("SELECT [PrevPlanningID], [NextPlanningID], [LineStatusID] FROM [TMS_ManifestLine]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub LineTakenOffACompletedManifestTakesItsNextPlanningRowAway()
+        ' DELETE [TMS_ConsignmentPlanning] FROM [TMS_ManifestLine] AS [ManifestLine] INNER JOIN TMS_ConsignmentPlanning AS Planning ON ...:
+        ' the target is the table that the FROM names by an alias.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Dim sPlanning As String = "INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [InActualFlag], [OutActualFlag]) VALUES (@ConsignmentID, 1, @Out)"
+        Dim lPlanningIDs As New List(Of Long)
+        For Each iOut In {1, 0, 0}
+            Assert.True(dbc.ExecSQL(sPlanning, New Hashtable From {{"@ConsignmentID", lConsignmentID}, {"@Out", iOut}}))
+            lPlanningIDs.Add(dbc.Identity)
+        Next
+        Dim colLine As New Hashtable From {{"@ConsignmentID", lConsignmentID}, {"@Type", CInt(e_ManifestType.Line_Haul)}, {"@PrevID", lPlanningIDs(0)}, {"@NextID", lPlanningIDs(1)}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [ManifestType], [PrevPlanningID], [NextPlanningID]) VALUES (7, @ConsignmentID, @Type, @PrevID, @NextID)", colLine))
+        Dim dicLines As New Dictionary(Of Long, List(Of Long)) From {{lConsignmentID, New List(Of Long) From {dbc.Identity}}}
+
+        Assert.True(clsTMS_Manifest.RemoveConsignmentsFromCompletedManifest(dicLines, typConnection, New clsTrackingParams(typConnection)))
+
+        ' The line's next planning row goes; its previous one is open again; the other stays as it was.
+        Assert.Equal(lPlanningIDs(0) & "|0;" & lPlanningIDs(2) & "|0", Rows(dbc.GetDataTable("SELECT [ID], [OutActualFlag] FROM [TMS_ConsignmentPlanning] ORDER BY [ID]")))
+        Assert.Equal("", Rows(dbc.GetDataTable("SELECT [ID] FROM [TMS_ManifestLine]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
