@@ -4011,7 +4011,9 @@ GO
 CREATE TABLE [SenderReceiver] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(255) NOT NULL DEFAULT '',
-    [Name] NVARCHAR(255) NOT NULL DEFAULT ''
+    [Name] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_BankDeposit] (
@@ -10404,6 +10406,195 @@ VALUES ('grdStockPutawayBatchBin',
 GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
+-- Senders and receivers' names, contacts and notes by language (shared with transport).
+CREATE TABLE [SenderReceiver_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [ContactPerson] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+-- Sales order bulk slips: the codes (@UseCode 1) or descriptions of a slip's delivery runs in one line, joined with ', '.
+CREATE FUNCTION [dbo].[ConcatSalesBulkDelivRuns] (@SalesOrderBulkSlipID INT, @UseCode INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    DECLARE @Runs NVARCHAR(MAX)
+    SELECT @Runs = COALESCE(@Runs + ', ', '') + CASE WHEN @UseCode = 1 THEN ISNULL(DeliveryRun.Code, '') ELSE ISNULL(DeliveryRun.Description, '') END
+    FROM SalesOrderBulkSlipDelivRun
+    INNER JOIN DeliveryRun ON DeliveryRun.ID = SalesOrderBulkSlipDelivRun.DeliveryRunID
+    WHERE SalesOrderBulkSlipDelivRun.SalesOrderBulkSlipID = @SalesOrderBulkSlipID
+    RETURN ISNULL(@Runs, '')
+END
+GO
+-- Sales orders (shared with transport): the consignment numbers of an order's lines, each once, joined with ', ' (SalesOrder.ConsignmentReference).
+CREATE FUNCTION [dbo].[ConcatSalesOrderCons] (@SalesOrderID INT)
+RETURNS NVARCHAR(255)
+AS
+BEGIN
+    DECLARE @Cons NVARCHAR(MAX)
+    SELECT @Cons = COALESCE(@Cons + ', ', '') + Cons.Consignment_Number
+    FROM (SELECT DISTINCT TMS_Consignment.Consignment_Number
+          FROM SalesOrderLine
+          INNER JOIN TMS_Consignment ON TMS_Consignment.ID = SalesOrderLine.ConsignmentID
+          WHERE SalesOrderLine.SalesOrderID = @SalesOrderID AND SalesOrderLine.ConsignmentID > 0 AND TMS_Consignment.Consignment_Number IS NOT NULL) AS Cons
+    RETURN ISNULL(@Cons, '')
+END
+GO
+-- Products (shared with warehouse): a product's shelf life in days, its ShelfLifeInterval counted in the INTERVAL row's unit
+-- (NumField1 an EnumIntervalType: day 1, week 7, month 30, year 365 days); 0 when it has none.
+CREATE FUNCTION [dbo].[GetProductShelfLifeDays] (@ProductID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @Days INT
+    SELECT @Days = Product.ShelfLifeInterval * CASE P_Interval.NumField1 WHEN 1 THEN 1 WHEN 2 THEN 7 WHEN 3 THEN 30 WHEN 4 THEN 365 ELSE 0 END
+    FROM Product
+    LEFT JOIN Param AS P_Interval ON P_Interval.ID = Product.ShelfLifeIntervalID
+    WHERE Product.ID = @ProductID
+    RETURN ISNULL(@Days, 0)
+END
+GO
+-- Pick bins (shared with warehouse): the stock of a product in a warehouse that a pick on @PickDate may take, one row a bin
+-- batch (ID the WMS_ProdWHBatchBin row): its loose stock with PackageID 0, and each undespatched package in the bin with its
+-- own PackageID and quantity; rows with no stock are left out. @PrincipalID -1 takes every principal's stock, @SerialBatchID 0
+-- every batch. BarredFlag and AccessRating come from the bin's access rating (BIN_ACCESS: FlagField1, NumField1); PickRating
+-- puts pick faces first, then stock that covers @Quantity alone. ShelfLifeRemainingPerc is the use-by date's share of the
+-- product's shelf life left on @PickDate, worked out when asked (@CalcShelfLifePerc 1) or when @MinShelfLifePerc keeps
+-- out stock below it (stock with no use-by date or no shelf life stays).
+CREATE FUNCTION [dbo].[GetPickBins] (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @Quantity DECIMAL(18,6),
+    @SerialBatchID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Stock.ID, Stock.ProductID, Stock.PrincipalID, Stock.WarehouseID, Stock.BinLocationID, Stock.PackageID, Stock.PalletNo,
+        Stock.Serial_Batch, Stock.GradeID, Stock.SOHQty, Stock.ReservedQty, Stock.UseByDate, Stock.MfgDate, Stock.LastReceiptDate,
+        Stock.ProdWHBatchID, Stock.BarredFlag, Stock.AccessRating,
+        Stock.PickfaceFlag * 2 + CASE WHEN Stock.SOHQty - Stock.ReservedQty >= @Quantity THEN 1 ELSE 0 END AS PickRating,
+        Stock.ProductShelfLifeInDays,
+        CASE WHEN (@CalcShelfLifePerc = 1 OR @MinShelfLifePerc > 0) AND Stock.UseByDate IS NOT NULL AND Stock.ProductShelfLifeInDays > 0
+             THEN CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) ELSE 0 END AS ShelfLifeRemainingPerc
+    FROM (
+        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
+            0 AS PackageID, '' AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
+            BatchBin.SOHQty - ISNULL((SELECT SUM(WMS_PackageLine.Quantity) FROM WMS_PackageLine
+                INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID
+                WHERE WMS_Package.IsDespatched = 0 AND WMS_Package.WarehouseID = BatchBin.WarehouseID
+                AND WMS_Package.BinLocationID = BatchBin.BinLocationID AND WMS_PackageLine.ProductID = BatchBin.ProductID
+                AND ISNULL(WMS_PackageLine.SerialBatch, '') = BatchBin.Serial_Batch AND WMS_PackageLine.GradeID = BatchBin.GradeID), 0) AS SOHQty,
+            BatchBin.ReservedQty, BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
+            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
+                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
+                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
+            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
+            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
+        FROM WMS_ProdWHBatchBin AS BatchBin
+        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
+        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
+        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
+        UNION ALL
+        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
+            WMS_Package.ID AS PackageID, ISNULL(WMS_Package.PalletNo, '') AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
+            WMS_PackageLine.Quantity AS SOHQty, CASE WHEN WMS_Package.IsReserved = 1 THEN WMS_PackageLine.Quantity ELSE 0 END AS ReservedQty,
+            BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
+            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
+                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
+                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
+            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
+            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
+        FROM WMS_PackageLine
+        INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID AND WMS_Package.IsDespatched = 0
+        INNER JOIN WMS_ProdWHBatchBin AS BatchBin ON BatchBin.WarehouseID = WMS_Package.WarehouseID AND BatchBin.BinLocationID = WMS_Package.BinLocationID
+            AND BatchBin.ProductID = WMS_PackageLine.ProductID AND BatchBin.Serial_Batch = ISNULL(WMS_PackageLine.SerialBatch, '') AND BatchBin.GradeID = WMS_PackageLine.GradeID
+        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
+        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
+        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
+    ) AS Stock
+    WHERE Stock.SOHQty <> 0
+    AND (@SerialBatchID = 0 OR Stock.ProdWHBatchID = @SerialBatchID)
+    AND (@MinShelfLifePerc = 0 OR Stock.UseByDate IS NULL OR Stock.ProductShelfLifeInDays = 0
+         OR CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) >= @MinShelfLifePerc)
+)
+GO
+-- Sales orders: prices each line of an order again from its quantity (shipped with @UseShippedQty 1, else ordered), unit price,
+-- discount and tax rate, as clsSalesOrder.CalculateOrderLine does, and sums the lines and extra charges into the order's totals.
+CREATE PROCEDURE [dbo].[PDA_UpdateSalesOrderPriceDetails] @SalesOrderID INT, @UseShippedQty INT = 1
+AS
+BEGIN
+    UPDATE SalesOrderLine
+    SET LineExtension = ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2)
+        - ROUND(ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2) * DiscPercentage / 100, 2),
+        DiscountAmount = ROUND(ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2) * DiscPercentage / 100, 2)
+    WHERE SalesOrderID = @SalesOrderID
+    UPDATE SalesOrderLine
+    SET Tax = ROUND(LineExtension * TaxRate / 100, 2),
+        LineTotal = LineExtension + ROUND(LineExtension * TaxRate / 100, 2)
+    WHERE SalesOrderID = @SalesOrderID
+    UPDATE SalesOrder
+    SET SubTotal = ISNULL((SELECT SUM(SalesOrderLine.LineExtension) FROM SalesOrderLine WHERE SalesOrderLine.SalesOrderID = @SalesOrderID), 0),
+        TotalExtraCharges = ISNULL((SELECT SUM(SalesOrderExtraCharge.ChargeTotal) FROM SalesOrderExtraCharge WHERE SalesOrderExtraCharge.SalesOrderID = @SalesOrderID), 0),
+        Tax = ISNULL((SELECT SUM(SalesOrderLine.Tax) FROM SalesOrderLine WHERE SalesOrderLine.SalesOrderID = @SalesOrderID), 0)
+            + ISNULL((SELECT SUM(SalesOrderExtraCharge.Tax) FROM SalesOrderExtraCharge WHERE SalesOrderExtraCharge.SalesOrderID = @SalesOrderID), 0)
+    WHERE ID = @SalesOrderID
+    UPDATE SalesOrder
+    SET TotalAmount = SubTotal + Tax + TotalExtraCharges
+    WHERE ID = @SalesOrderID
+END
+GO
+-- Sales orders: a despatched order whose destination is one of the company's warehouses (WMS_Warehouse.SenderReceiverID) gets,
+-- once, a stock-transfer purchase order into that warehouse (PURCHASE_ORDER_TYPE 3, status Entered) that carries its number,
+-- SalesOrderID, instructions and notes, from the selling warehouse and for the customer's principal, with a line for each shipped
+-- line at its price; the lines go on order in the receiving warehouse. Credit notes and orders to other destinations get none.
+CREATE PROCEDURE [dbo].[CreateReplenishPurchaseOrder] @SalesOrderID INT
+AS
+BEGIN
+    DECLARE @WarehouseID INT
+    DECLARE @PrincipalID INT
+    DECLARE @PurchaseOrderID INT
+    SELECT @WarehouseID = WMS_Warehouse.ID,
+        @PrincipalID = ISNULL((SELECT MIN(WMS_Principal.ID) FROM WMS_Principal WHERE WMS_Principal.CustomerID = SalesOrder.CustomerID AND SalesOrder.CustomerID > 0), 0)
+    FROM SalesOrder
+    INNER JOIN WMS_Warehouse ON WMS_Warehouse.SenderReceiverID = SalesOrder.DestinationID
+    WHERE SalesOrder.ID = @SalesOrderID AND SalesOrder.DestinationID > 0 AND SalesOrder.IsCreditNote = 0
+    IF @WarehouseID IS NULL RETURN
+    IF EXISTS (SELECT ID FROM PurchaseOrder WHERE SalesOrderID = @SalesOrderID) RETURN
+    IF NOT EXISTS (SELECT ID FROM SalesOrderLine WHERE SalesOrderID = @SalesOrderID AND QtyShipped > 0) RETURN
+    INSERT INTO PurchaseOrder (OrderNo, BackOrderNo, PrincipalID, SupplierSenderReceiverID, WarehouseID, OrderDate, DateWanted, DateCreated,
+        LastUpdated, Reference, OrderTypeID, StatusID, SalesOrderID, Instructions, OrderNotes, ExpectedCartons, CurrencyID, BuyExchangeRate, BuyExchangeRateOrig)
+    SELECT SalesOrder.OrderNo, SalesOrder.BackOrderNo, @PrincipalID,
+        ISNULL((SELECT Seller.SenderReceiverID FROM WMS_Warehouse AS Seller WHERE Seller.ID = SalesOrder.WarehouseID), 0), @WarehouseID,
+        GETDATE(), GETDATE(), GETDATE(), GETDATE(), SalesOrder.OrderNo,
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_TYPE' AND NumField1 = 3), 0),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0),
+        SalesOrder.ID, SalesOrder.Instructions, SalesOrder.Notes, SalesOrder.TotalCartons, SalesOrder.CurrencyID, 1, 1
+    FROM SalesOrder
+    WHERE SalesOrder.ID = @SalesOrderID
+    SET @PurchaseOrderID = @@IDENTITY
+    INSERT INTO PurchaseOrderLine (PurchaseOrderID, ProductID, ProductUOMID, QtyOrdered, SOHQtyOrdered, QtyBackOrder, UnitCost, OrigUnitCost,
+        LocalUnitCost, LineExtendedCost, LocalExtendedCost, TaxID, Tax, LineTotal, SalesOrderID, OriginalDate)
+    SELECT @PurchaseOrderID, ProductID, ProductUOMID, QtyShipped, SOHQtyShipped, QtyShipped, UnitPrice, UnitPrice,
+        UnitPrice, LineExtension, LineExtension, TaxID, Tax, LineTotal, SalesOrderID, GETDATE()
+    FROM SalesOrderLine
+    WHERE SalesOrderID = @SalesOrderID AND QtyShipped > 0
+    ORDER BY ID
+    UPDATE PurchaseOrder
+    SET SubTotal = ISNULL((SELECT SUM(LineExtendedCost) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0),
+        Tax = ISNULL((SELECT SUM(PurchaseOrderLine.Tax) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0),
+        TotalAmount = ISNULL((SELECT SUM(LineTotal) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0)
+    WHERE ID = @PurchaseOrderID
+    UPDATE PurchaseOrder
+    SET LocalSubTotal = SubTotal, LocalTax = Tax, LocalTotalAmount = TotalAmount
+    WHERE ID = @PurchaseOrderID
+    UPDATE WMS_ProdWH
+    SET OnOrderQty = OnOrderQty + ISNULL((SELECT SUM(PurchaseOrderLine.SOHQtyOrdered) FROM PurchaseOrderLine
+                                          WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID AND PurchaseOrderLine.ProductID = WMS_ProdWH.ProductID), 0)
+    WHERE WMS_ProdWH.WarehouseID = @WarehouseID AND WMS_ProdWH.PrincipalID = @PrincipalID
+    AND WMS_ProdWH.ProductID IN (SELECT ProductID FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID)
+END
+GO
 -- POS: the activity log of the tills (POSActivityID an EnumPOSActivityLog), the screens' controls (click functions,
 -- functions, grids, images, labels, text boxes, tree lists, each on a POSGroup), products and their groups, parked
 -- sales and the terminal groups.
@@ -10932,6 +11123,7 @@ CREATE TABLE [SalesOrderBulkSlip] (
     [SlipNumber] NVARCHAR(255) NULL,
     [DateCreated] DATETIME NULL,
     [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
     [CustomerID] INT NOT NULL DEFAULT 0,
     [DateWanted] DATETIME NULL,
     [WarehouseID] INT NOT NULL DEFAULT 0,
@@ -11262,6 +11454,217 @@ CREATE TABLE [ServerQueue] (
     [PrinterAreaID] INT NOT NULL DEFAULT 0
 )
 GO
+-- Work a handheld leaves for the server queue (clsServerQueue), one set a queued document, removed once processed: a customer
+-- order's pick (header, scanned batches with their bins, charges, shipments and traced-out serials), a stock order's receipt
+-- (header, batches, charges), a bulk pick slip's pick (header and batches), a manifest's label check, and a purchase order's
+-- receipt (header, with OrderNo set for an order made on the handheld, and its scanned bin lines, PurchaseOrderLineID 0 for a
+-- product the order did not have); and the customer orders whose pick a handheld must take again.
+CREATE TABLE [ServerCustomerOrderPick] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [StockBinLocationID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedFlag] INT NOT NULL DEFAULT 0,
+    [ScannedFlag] INT NOT NULL DEFAULT 0,
+    [CreateSerial] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ChargeAccountID] INT NOT NULL DEFAULT 0,
+    [CalculateAccountID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickShipment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickTraceOut] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [AuthorisedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceipt] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [IsNew] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [DeliveryDocketNo] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceiptBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ScannedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceiptCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderBulkPick] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkPickSlipID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderBulkPickBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkPickSlipID] INT NOT NULL DEFAULT 0,
+    [CNItemLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [StockBinLocationID] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedFlag] INT NOT NULL DEFAULT 0,
+    [CrossDockFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerLabelVerification] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkSlipID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerPurchaseOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [OrderNo] NVARCHAR(255) NULL,
+    [BackOrderNo] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [DateWanted] DATETIME NULL,
+    [AllowBackOrderFlag] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DeliveryDocketNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ReceiptDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerPurchaseOrderBinLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PDA_RepickQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [WhenLogged] DATETIME NULL
+)
+GO
+-- Server queue: a purchase order made on a handheld, from its principal, warehouse, supplier, reference, user and delivery docket;
+-- status Entered, its number and lines follow from the queue.
+CREATE PROCEDURE [dbo].[InsertPurchaseOrder] @PrincipalID INT, @WarehouseID INT, @SupplierID INT, @Reference NVARCHAR(255), @UserID INT, @DeliveryDocketNo NVARCHAR(255)
+AS
+BEGIN
+    INSERT INTO PurchaseOrder (PrincipalID, WarehouseID, SupplierID, Reference, DeliveryDocketNo, EnteredByID, LastUpdatedByID, OrderDate, DateCreated, LastUpdated, StatusID, BuyExchangeRate, BuyExchangeRateOrig)
+    VALUES (@PrincipalID, @WarehouseID, @SupplierID, ISNULL(@Reference, ''), @UserID, @UserID, @UserID, GETDATE(), GETDATE(), GETDATE(),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0), 1, 1)
+END
+GO
+-- Server queue: a scanned bin line of a purchase order's receipt. With @PurchaseOrderLineID 0 the product gets a new line on the
+-- order (in the product's unit @UOMID, ordered as received); the line takes the received quantity, in stock units too, and a
+-- batch detail for the serial or batch, grade, use-by date and bin (no package: the caller passes @PackageID 0), its quantity held as scanned (PDAQtyReceived) when the
+-- receipt is the whole order (@IsReceiptAll 1), else received.
+CREATE PROCEDURE [dbo].[SavePurchaseOrderBinLine] @PurchaseOrderID INT, @PurchaseOrderLineID INT, @ProductID INT, @SerialBatch NVARCHAR(255),
+    @QtyReceived DECIMAL(18,6), @UOMID INT, @GradeID INT, @UseByDate DATETIME, @BinLocationID INT, @PackageID INT = 0, @IsReceiptAll INT = 0
+AS
+BEGIN
+    DECLARE @LineID INT
+    DECLARE @ProductUOMID INT
+    DECLARE @ConversionQty DECIMAL(18,6)
+    SET @LineID = @PurchaseOrderLineID
+    SELECT @ProductUOMID = ID, @ConversionQty = ConversionQty FROM ProdAltUOM WHERE ProductID = @ProductID AND (UOMID = @UOMID OR ID = @UOMID)
+    IF @ProductUOMID IS NULL SET @ProductUOMID = @UOMID
+    IF @ConversionQty IS NULL OR @ConversionQty = 0 SET @ConversionQty = 1
+    IF @LineID <= 0
+    BEGIN
+        INSERT INTO PurchaseOrderLine (PurchaseOrderID, ProductID, ProductUOMID, QtyOrdered, SOHQtyOrdered, OriginalDate,
+            LineNumber)
+        VALUES (@PurchaseOrderID, @ProductID, @ProductUOMID, @QtyReceived, @QtyReceived * @ConversionQty, GETDATE(),
+            CAST(ISNULL((SELECT COUNT(ID) FROM PurchaseOrderLine WHERE PurchaseOrderID = @PurchaseOrderID), 0) + 1 AS NVARCHAR(50)))
+        SET @LineID = @@IDENTITY
+    END
+    UPDATE PurchaseOrderLine
+    SET QtyReceived = QtyReceived + @QtyReceived, SOHQtyReceived = SOHQtyReceived + @QtyReceived * @ConversionQty
+    WHERE ID = @LineID
+    INSERT INTO PurchaseOrderBatchDetail (PurchaseOrderID, PurchaseOrderLineID, SerialBatch, UseByDate, GradeID, BinLocationID,
+        QtyOrdered, SOHQtyOrdered, QtyReceived, SOHQtyReceived, PDAQtyReceived)
+    VALUES (@PurchaseOrderID, @LineID, ISNULL(@SerialBatch, ''), @UseByDate, @GradeID, @BinLocationID, @QtyReceived, @QtyReceived * @ConversionQty,
+        CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived END, CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived * @ConversionQty END,
+        CASE WHEN @IsReceiptAll = 1 THEN @QtyReceived ELSE 0 END)
+END
+GO
 -- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'ENT', 'Entered', 1)
 GO
@@ -11306,6 +11709,12 @@ GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditExtraCharge', 'SELECT [PurchaseCreditExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseCreditExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseCreditExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditExtraCharges].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditExtraCharges].[ChargePriority], [PurchaseCreditExtraCharges].[ID]', '', 'Purchase credit extra charges')
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderExtraCharges', 'SELECT [PurchaseOrderExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseOrderExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseOrderExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseOrderExtraCharges].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderExtraCharges].[ChargePriority], [PurchaseOrderExtraCharges].[ID]', '', 'Purchase order extra charges')
+GO
+-- Bulk pick slips: the lines of the orders about to go on a slip (%SalesOrderIDs%, %CustomerOrderIDs%) whose product the
+-- orders together need more of, in stock units, than the warehouse (and, for customer orders, the principal) has free to pick.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdSalesPickPrompt', 'SELECT [SalesOrder].[ID] AS [SalesOrderID], [SalesOrder].[OrderNo], [SalesOrder].[BackOrderNo], [SalesOrderLine].[ID] AS [SalesOrderLineID], [SalesOrderLine].[LineNumber], [SalesOrderLine].[ProductID], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc], [SalesOrderLine].[WarehouseID], [SalesOrderLine].[SOHQtyOrdered] AS [SOHQtyRequired], [Needed].[TotalSOHQtyRequired], ISNULL([Stock].[SOHQty], 0) - ISNULL([Stock].[ReservedQty], 0) AS [SOHQtyAvailable] FROM [SalesOrderLine] INNER JOIN [SalesOrder] ON [SalesOrder].[ID] = [SalesOrderLine].[SalesOrderID] INNER JOIN (SELECT [ProductID], [WarehouseID], SUM([SOHQtyOrdered]) AS [TotalSOHQtyRequired] FROM [SalesOrderLine] WHERE [SalesOrderID] IN (%SalesOrderIDs%) GROUP BY [ProductID], [WarehouseID]) AS [Needed] ON [Needed].[ProductID] = [SalesOrderLine].[ProductID] AND [Needed].[WarehouseID] = [SalesOrderLine].[WarehouseID] LEFT JOIN (SELECT [ProductID], [WarehouseID], SUM([SOHQty]) AS [SOHQty], SUM([ReservedQty]) AS [ReservedQty] FROM [WMS_ProdWH] GROUP BY [ProductID], [WarehouseID]) AS [Stock] ON [Stock].[ProductID] = [SalesOrderLine].[ProductID] AND [Stock].[WarehouseID] = [SalesOrderLine].[WarehouseID] INNER JOIN [Product] ON [Product].[ID] = [SalesOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% WHERE [SalesOrderLine].[SalesOrderID] IN (%SalesOrderIDs%) AND [Product].[NonInventoryItem] = 0 AND [Needed].[TotalSOHQtyRequired] > ISNULL([Stock].[SOHQty], 0) - ISNULL([Stock].[ReservedQty], 0) ORDER BY [SalesOrder].[OrderNo], [SalesOrder].[BackOrderNo], [SalesOrderLine].[ID]', '', 'Orders short of stock')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdCustmerOrderPickPrompt', 'SELECT [CustomerOrder].[ID] AS [CustomerOrderID], [CustomerOrder].[OrderNo], [CustomerOrder].[BackOrderNo], [CustomerOrderLine].[ID] AS [CustomerOrderLineID], [CustomerOrderLine].[LineNumber], [CustomerOrderLine].[ProductID], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc], [CustomerOrder].[WarehouseID], [CustomerOrderLine].[SOHQuantity] AS [SOHQtyRequired], [Needed].[TotalSOHQtyRequired], ISNULL([WMS_ProdWH].[SOHQty], 0) - ISNULL([WMS_ProdWH].[ReservedQty], 0) AS [SOHQtyAvailable] FROM [CustomerOrderLine] INNER JOIN [CustomerOrder] ON [CustomerOrder].[ID] = [CustomerOrderLine].[CustomerOrderID] INNER JOIN (SELECT [CustomerOrderLine].[ProductID], [CustomerOrder].[WarehouseID], [CustomerOrder].[PrincipalID], SUM([CustomerOrderLine].[SOHQuantity]) AS [TotalSOHQtyRequired] FROM [CustomerOrderLine] INNER JOIN [CustomerOrder] ON [CustomerOrder].[ID] = [CustomerOrderLine].[CustomerOrderID] WHERE [CustomerOrderLine].[CustomerOrderID] IN (%CustomerOrderIDs%) GROUP BY [CustomerOrderLine].[ProductID], [CustomerOrder].[WarehouseID], [CustomerOrder].[PrincipalID]) AS [Needed] ON [Needed].[ProductID] = [CustomerOrderLine].[ProductID] AND [Needed].[WarehouseID] = [CustomerOrder].[WarehouseID] AND [Needed].[PrincipalID] = [CustomerOrder].[PrincipalID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[ProductID] = [CustomerOrderLine].[ProductID] AND [WMS_ProdWH].[WarehouseID] = [CustomerOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [CustomerOrder].[PrincipalID] INNER JOIN [Product] ON [Product].[ID] = [CustomerOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% WHERE [CustomerOrderLine].[CustomerOrderID] IN (%CustomerOrderIDs%) AND [Product].[NonInventoryItem] = 0 AND [Needed].[TotalSOHQtyRequired] > ISNULL([WMS_ProdWH].[SOHQty], 0) - ISNULL([WMS_ProdWH].[ReservedQty], 0) ORDER BY [CustomerOrder].[OrderNo], [CustomerOrder].[BackOrderNo], [CustomerOrderLine].[ID]', '', 'Orders short of stock')
 GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
