@@ -10430,20 +10430,6 @@ BEGIN
     RETURN ISNULL(@Runs, '')
 END
 GO
--- Sales orders (shared with transport): the consignment numbers of an order's lines, each once, joined with ', ' (SalesOrder.ConsignmentReference).
-CREATE FUNCTION [dbo].[ConcatSalesOrderCons] (@SalesOrderID INT)
-RETURNS NVARCHAR(255)
-AS
-BEGIN
-    DECLARE @Cons NVARCHAR(MAX)
-    SELECT @Cons = COALESCE(@Cons + ', ', '') + Cons.Consignment_Number
-    FROM (SELECT DISTINCT TMS_Consignment.Consignment_Number
-          FROM SalesOrderLine
-          INNER JOIN TMS_Consignment ON TMS_Consignment.ID = SalesOrderLine.ConsignmentID
-          WHERE SalesOrderLine.SalesOrderID = @SalesOrderID AND SalesOrderLine.ConsignmentID > 0 AND TMS_Consignment.Consignment_Number IS NOT NULL) AS Cons
-    RETURN ISNULL(@Cons, '')
-END
-GO
 -- Products (shared with warehouse): a product's shelf life in days, its ShelfLifeInterval counted in the INTERVAL row's unit
 -- (NumField1 an EnumIntervalType: day 1, week 7, month 30, year 365 days); 0 when it has none.
 CREATE FUNCTION [dbo].[GetProductShelfLifeDays] (@ProductID INT)
