@@ -5100,8 +5100,9 @@ GO
 -- (SELECT ...)); no multi-statement table functions (RETURNS @t TABLE). A body takes its parameters as
 -- variables and keeps to the T-SQL that the SQL Server stand-in runs too: DECLARE (also @t TABLE (...)),
 -- SET @v = ..., SELECT @v = ... FROM ..., IF ... ELSE with BEGIN ... END, INSERT / UPDATE / DELETE / SELECT,
--- EXEC, RAISERROR and RETURN; no WHILE, cursors, TRY ... CATCH or transactions of its own. A SELECT @v = ...
--- over several rows takes them in the order the database reads them, whatever its ORDER BY.
+-- WHILE, cursors (DECLARE c CURSOR FOR ..., OPEN, FETCH NEXT ... INTO, CLOSE, DEALLOCATE), EXEC, RAISERROR and RETURN;
+-- no TRY ... CATCH or transactions of its own. A SELECT @v = ... over several rows takes them in the order the
+-- database reads them, whatever its ORDER BY.
 -- A GetSQL_* builder that fails returns EXEC LogCriticalError 'Method' in place of its statement: running it
 -- fails with an error that names the method, which the connector keeps for GetErrorException.
 CREATE PROCEDURE [dbo].[LogCriticalError] @MethodName NVARCHAR(255)

@@ -1,5 +1,5 @@
 ' Stands in for System.Data.SqlClient.SqlCommand: runs a T-SQL batch on SQLite, statement by statement
-' (DECLARE, SET @v = ..., INSERT, SELECT ..., IF ... ELSE ...), with the T-SQL variables handed to SQLite
+' (DECLARE, SET @v = ..., INSERT, SELECT ..., IF ... ELSE ..., WHILE, cursors), with the T-SQL variables handed to SQLite
 ' as parameters, and SQLite answering each IF's condition; the rows of each SELECT are a table of the result. EXEC of a procedure of the database runs its
 ' body (TSqlRoutines) in the batch, and CallFunction runs a scalar function's body for TSQL_CALL.
 
@@ -11,6 +11,14 @@ Public Class StandInCommand
     ' A function's body, run by TSQL_CALL, has the shared database and no connection object.
     Private _dbDirect As StandInDatabase
     Private ReadOnly _prmParameters As New StandInParameterCollection
+    ''' <summary>The batch's cursors by name: each its SELECT, and from OPEN its rows and the next row's number.</summary>
+    Private ReadOnly _dicCursors As New Dictionary(Of String, StandInCursor)(StringComparer.OrdinalIgnoreCase)
+
+    Private Class StandInCursor
+        Public Sql As String
+        Public Rows As List(Of Object())
+        Public NextRow As Integer
+    End Class
 
     Public Overrides Property CommandText As String = ""
     Public Overrides Property CommandTimeout As Integer = 30
@@ -167,6 +175,17 @@ Public Class StandInCommand
                         oHolds = cmd.ExecuteScalar()
                     End Using
                     If RunStatements(If(Convert.ToInt64(oHolds) = 1, st.ThenPart, st.ElsePart), ds, dicVariables, iAffected, oReturn) Then Return True
+                Case StatementKind.While
+                    Do
+                        Dim oHolds As Object
+                        Using cmd = NewSqliteCommand(st.Sql, dicVariables)
+                            oHolds = cmd.ExecuteScalar()
+                        End Using
+                        If Convert.ToInt64(oHolds) <> 1 Then Exit Do
+                        If RunStatements(st.ThenPart, ds, dicVariables, iAffected, oReturn) Then Return True
+                    Loop
+                Case StatementKind.Cursor
+                    RunCursor(st, dicVariables)
                 Case StatementKind.SelectVariables
                     ' Every row is read, so that each sets the variables in turn.
                     Using cmd = NewSqliteCommand(st.Sql, dicVariables)
@@ -212,6 +231,49 @@ Public Class StandInCommand
         Next
         Return False
     End Function
+
+    ''' <summary>
+    ''' A cursor's statement: DECLARE keeps its SELECT; OPEN reads its rows with the variables as they are then; FETCH
+    ''' sets the INTO variables from the next row and @@FETCH_STATUS to 0, or to -1 past the last; CLOSE and
+    ''' DEALLOCATE let it go.
+    ''' </summary>
+    Private Sub RunCursor(st As TSqlStatement, dicVariables As Dictionary(Of String, Object))
+        If st.Routine = "DECLARE" Then
+            _dicCursors(st.Cursor) = New StandInCursor With {.Sql = st.Sql}
+            Exit Sub
+        End If
+        Dim cur As StandInCursor = Nothing
+        If Not _dicCursors.TryGetValue(st.Cursor, cur) Then Throw New InvalidOperationException("A cursor with the name '" & st.Cursor & "' does not exist.")
+        Select Case st.Routine
+            Case "OPEN"
+                cur.Rows = New List(Of Object())
+                cur.NextRow = 0
+                Using cmd = NewSqliteCommand(cur.Sql, dicVariables)
+                    Using rdr = cmd.ExecuteReader()
+                        While rdr.Read()
+                            Dim aoRow(rdr.FieldCount - 1) As Object
+                            rdr.GetValues(aoRow)
+                            cur.Rows.Add(aoRow)
+                        End While
+                    End Using
+                End Using
+            Case "FETCH"
+                If cur.Rows Is Nothing Then Throw New InvalidOperationException("The cursor is not open.")
+                If cur.NextRow < cur.Rows.Count Then
+                    For k As Integer = 0 To st.Variables.Count - 1
+                        dicVariables(st.Variables(k).Key) = cur.Rows(cur.NextRow)(k)
+                    Next
+                    cur.NextRow += 1
+                    dicVariables(TSqlBatch.FetchStatus) = 0L
+                Else
+                    dicVariables(TSqlBatch.FetchStatus) = -1L
+                End If
+            Case "CLOSE"
+                cur.Rows = Nothing
+            Case "DEALLOCATE"
+                _dicCursors.Remove(st.Cursor)
+        End Select
+    End Sub
 
     Private Shared Function FindRoutine(db As StandInDatabase, sName As String) As TSqlRoutine
         Dim sDefinition As String = db.RoutineDefinition(sName)

@@ -52,6 +52,10 @@ Friend Enum StatementKind
     [Return]
     ''' <summary>A statement whose RETURNING rows go into a table (Routine: INSERT INTO table [(columns)]).</summary>
     OutputInto
+    ''' <summary>WHILE condition body: ThenPart runs while the condition (Sql) gives 1.</summary>
+    [While]
+    ''' <summary>A cursor's DECLARE (Sql: its SELECT), OPEN, FETCH [NEXT] (Variables: INTO), CLOSE or DEALLOCATE (Routine), of Cursor.</summary>
+    Cursor
 End Enum
 
 ''' <summary>One statement of a batch: SQL for SQLite, or a variable step the command does itself.</summary>
@@ -66,18 +70,24 @@ Friend Class TSqlStatement
     ''' <summary>For EXEC: the procedure's name and the arguments given.</summary>
     Public Routine As String
     Public Arguments As New List(Of TSqlArgument)
+    ''' <summary>For a cursor's statements: the cursor's name.</summary>
+    Public Cursor As String
 End Class
 
 Friend Module TSqlBatch
 
     Private ReadOnly _StatementWords As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "EXEC", "EXECUTE",
-                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH", "RETURN", "RAISERROR"}
+                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH", "RETURN", "RAISERROR", "WHILE", "FETCH"}
+    ''' <summary>Words that start a cursor's statement where a cursor's name follows them.</summary>
+    Private ReadOnly _CursorWords As String() = {"OPEN", "CLOSE", "DEALLOCATE"}
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
     Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
     Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
     ''' <summary>SQL Server's own @@ functions; any other @@name is a variable of the batch.</summary>
     Private ReadOnly _SystemVariables As String() = {"IDENTITY", "ROWCOUNT", "ERROR", "TRANCOUNT", "VERSION", "SERVERNAME", "SPID",
-                                                     "FETCH_STATUS", "DATEFIRST", "LANGUAGE", "LANGID", "NESTLEVEL", "PROCID", "DBTS"}
+                                                     "DATEFIRST", "LANGUAGE", "LANGID", "NESTLEVEL", "PROCID", "DBTS"}
+    ''' <summary>@@FETCH_STATUS: a variable of the batch (as @@X of the batch's own), which each FETCH sets.</summary>
+    Friend Const FetchStatus As String = "@__FETCH_STATUS"
 
     ''' <summary>
     ''' Reads a T-SQL batch into the statements to run, each rewritten for SQLite. A batch that creates a
@@ -134,7 +144,7 @@ Friend Module TSqlBatch
         While i < lst.Count
             Dim tok = lst(i)
             If iDepth = 0 AndAlso iCase = 0 Then
-                If tok.IsWord("IF") Then
+                If tok.IsWord("IF", "WHILE") Then
                     AddStatements(lstResult, lstPlain)
                     lstResult.Add(ParseIf(lst, i))
                     Continue While
@@ -170,9 +180,9 @@ Friend Module TSqlBatch
         lstPlain.Clear()
     End Sub
 
-    ''' <summary>IF condition body [ELSE body], from the IF at i; the command evaluates the condition on SQLite.</summary>
+    ''' <summary>IF condition body [ELSE body] or WHILE condition body, from the IF or WHILE at i; the command evaluates the condition on SQLite.</summary>
     Private Function ParseIf(lst As List(Of Token), ByRef i As Integer) As TSqlStatement
-        Dim st As New TSqlStatement With {.Kind = StatementKind.IfElse}
+        Dim st As New TSqlStatement With {.Kind = If(lst(i).IsWord("WHILE"), StatementKind.While, StatementKind.IfElse)}
         i += 1
         ' The condition runs to the BEGIN or the first statement outside parentheses.
         Dim iCondition As Integer = i
@@ -185,6 +195,7 @@ Friend Module TSqlBatch
         End While
         st.Sql = "SELECT CASE WHEN " & Rewrite(lst.GetRange(iCondition, i - iCondition)) & " THEN 1 ELSE 0 END"
         st.ThenPart = ParseBody(lst, i)
+        If st.Kind = StatementKind.While Then Return st
         Dim iElse = NextSignificant(lst, i - 1)
         If iElse >= 0 AndAlso lst(iElse).IsWord("ELSE") Then
             i = iElse + 1
@@ -205,7 +216,7 @@ Friend Module TSqlBatch
             i += 1
             Return ParseBlock(lst, i, True)
         End If
-        If lst(iStart).IsWord("IF") Then Return New List(Of TSqlStatement) From {ParseIf(lst, i)}
+        If lst(iStart).IsWord("IF", "WHILE") Then Return New List(Of TSqlStatement) From {ParseIf(lst, i)}
 
         ' One statement: it ends where the batch's splitting starts the next, or at ELSE, END or IF.
         Dim iBound As Integer = lst.Count
@@ -338,7 +349,11 @@ Friend Module TSqlBatch
                 Continue For
             End If
 
-            If iDepth = 0 AndAlso tok.Kind = TokenKind.Word AndAlso tok.IsWord(_StatementWords) AndAlso sFirst <> "" Then
+            If iDepth = 0 AndAlso sFirst <> "" AndAlso IsCursorStatement(lstTokens, i) Then
+                lstResult.Add(lstCurrent)
+                lstCurrent = New List(Of Token)
+                sFirst = "" : bSeenSet = False : bSeenSelect = False : bSeenValues = False
+            ElseIf iDepth = 0 AndAlso tok.Kind = TokenKind.Word AndAlso tok.IsWord(_StatementWords) AndAlso sFirst <> "" Then
                 Dim bNew As Boolean = True
                 Dim sWord As String = tok.Text.ToUpperInvariant()
                 Select Case sWord
@@ -377,6 +392,14 @@ Friend Module TSqlBatch
         lstResult.Add(lstCurrent)
         lstResult.RemoveAll(Function(l) l.TrueForAll(Function(t) t.Kind = TokenKind.Space))
         Return lstResult
+    End Function
+
+    ''' <summary>OPEN, CLOSE or DEALLOCATE at i followed by a name (a cursor's), not by a keyword.</summary>
+    Private Function IsCursorStatement(lstTokens As List(Of Token), i As Integer) As Boolean
+        If Not lstTokens(i).IsWord(_CursorWords) Then Return False
+        Dim iName = NextSignificant(lstTokens, i)
+        Return iName >= 0 AndAlso (lstTokens(iName).Kind = TokenKind.Name OrElse
+                                   (lstTokens(iName).Kind = TokenKind.Word AndAlso Not lstTokens(iName).IsWord(_NotTerms) AndAlso Not lstTokens(iName).IsWord("ASC", "DESC")))
     End Function
 
     Private Function IsCommonTableExpression(lstTokens As List(Of Token), iWith As Integer) As Boolean
@@ -437,6 +460,13 @@ Friend Module TSqlBatch
                 st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = Rewrite(Tokenize("CREATE TABLE temp." & lstTokens(iTable).Text & " " & Join(lstTokens, iColumns, lstTokens.Count - 1)))})
                 Return st
             End If
+            Dim iCursor = NextSignificant(lstTokens, iTable)
+            If iCursor >= 0 AndAlso lstTokens(iCursor).IsWord("CURSOR") AndAlso Not lstTokens(iTable).Text.StartsWith("@") Then
+                ' DECLARE c CURSOR [options] FOR SELECT ...: OPEN runs the SELECT.
+                Dim iFor = lstTokens.FindIndex(iCursor, Function(t) t.IsWord("FOR"))
+                Return New TSqlStatement With {.Kind = StatementKind.Cursor, .Routine = "DECLARE", .Cursor = TSqlRoutines.PlainName(lstTokens(iTable).Text),
+                                               .Sql = Rewrite(lstTokens.GetRange(iFor + 1, lstTokens.Count - iFor - 1))}
+            End If
             st.Kind = StatementKind.DeclareVariables
             ' DECLARE @a type [= value] [, @b type [= value]] ...
             For Each lstPart In SplitTopLevel(lstTokens, iFirst + 1, lstTokens.Count - 1)
@@ -465,6 +495,24 @@ Friend Module TSqlBatch
         End If
 
         If tokFirst.IsWord("EXEC", "EXECUTE") Then Return TSqlRoutines.ExecStatement(lstTokens, iFirst)
+
+        If tokFirst.IsWord("FETCH") OrElse IsCursorStatement(lstTokens, iFirst) Then
+            ' OPEN c, CLOSE c, DEALLOCATE c, FETCH [NEXT] [FROM] c [INTO @a, @b, ...]
+            st.Kind = StatementKind.Cursor
+            st.Routine = tokFirst.Text.ToUpperInvariant()
+            Dim iName = NextSignificant(lstTokens, iFirst)
+            While lstTokens(iName).IsWord("NEXT", "FROM", "GLOBAL")
+                iName = NextSignificant(lstTokens, iName)
+            End While
+            st.Cursor = TSqlRoutines.PlainName(lstTokens(iName).Text)
+            Dim iInto = NextSignificant(lstTokens, iName)
+            If iInto >= 0 AndAlso lstTokens(iInto).IsWord("INTO") Then
+                For Each lstPart In SplitTopLevel(lstTokens, iInto + 1, lstTokens.Count - 1)
+                    st.Variables.Add(New KeyValuePair(Of String, String)(lstPart(NextSignificant(lstPart, -1)).Text, Nothing))
+                Next
+            End If
+            Return st
+        End If
 
         If tokFirst.IsWord("DROP") Then
             Dim stDrop = TSqlRoutines.DropStatement(lstTokens, iFirst)

@@ -9,8 +9,9 @@
 ' - EXEC [dbo.]P args (by position or @name = value) runs the procedure's body in the caller's batch.
 ' The body of a function or procedure takes the parameters as variables and may use what the stand-in runs
 ' in any batch: DECLARE (also @t TABLE (...)), SET @v = ..., SELECT @v = ... FROM ..., IF ... [ELSE ...] and
-' BEGIN ... END, INSERT / UPDATE / DELETE / SELECT, EXEC, RAISERROR and RETURN. Not WHILE, cursors,
-' TRY ... CATCH, transactions of its own, or multi-statement table functions (RETURNS @t TABLE).
+' BEGIN ... END, WHILE, cursors (DECLARE c CURSOR FOR ..., OPEN, FETCH NEXT ... INTO, CLOSE, DEALLOCATE), INSERT / UPDATE /
+' DELETE / SELECT, EXEC, RAISERROR and RETURN. Not TRY ... CATCH,
+' transactions of its own, or multi-statement table functions (RETURNS @t TABLE).
 
 Friend Class TSqlRoutineParameter
     Public Name As String

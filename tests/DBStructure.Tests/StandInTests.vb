@@ -304,4 +304,27 @@ Public Class StandInTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub StocktakeLinesAreNumberedInTurnByACursor()
+        ' DECLARE Csr CURSOR FOR SELECT ... OPEN Csr FETCH NEXT FROM Csr INTO @LineID WHILE @@FETCH_STATUS = 0 BEGIN ... END CLOSE Csr DEALLOCATE Csr
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim sLine As String = "INSERT INTO [StocktakeLine] ([StocktakeID], [PageNo], [LineNo]) VALUES (@StocktakeID, @PageNo, 0)"
+        For Each aiLine In {New Integer() {4, 1}, New Integer() {5, 1}, New Integer() {4, 2}, New Integer() {4, 1}}
+            Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", aiLine(0)}, {"@PageNo", aiLine(1)}}))
+        Next
+        Dim sLines As String = "SELECT [LineNo] FROM [StocktakeLine] WHERE [StocktakeID] = 4 ORDER BY [ID]"
+
+        Assert.True(dbc.ExecTransaction(clsStocktake.GetSQL_UpdateLineNo(4, False, typConnection)))
+        Assert.Equal("1;2;3", Rows(dbc.GetDataTable(sLines)))
+        Assert.Equal("0", Rows(dbc.GetDataTable("SELECT [LineNo] FROM [StocktakeLine] WHERE [StocktakeID] = 5")))
+
+        ' Finished products added later (page 999) are numbered on from the last line.
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", 4}, {"@PageNo", 999}}))
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", 4}, {"@PageNo", 999}}))
+        Assert.True(dbc.ExecTransaction(clsStocktake.GetSQL_UpdateLineNo(4, True, typConnection)))
+        Assert.Equal("1;2;3;4;5", Rows(dbc.GetDataTable(sLines)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
