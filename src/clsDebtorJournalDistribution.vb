@@ -277,9 +277,9 @@ Partial Public Class clsDebtorJournalDistribution
     ''' debtors account (the foreign one and the rounding account for a foreign currency, else the
     ''' home one and, when the DEBTOR default TRADEDEBTOR_BY_CUSTGROUP is Yes, the customer group's)
     ''' are left out; the accounts come from the client's general ledger (gcsiClient). If a lookup
-    ''' fails or gives an ID below 1, "" is returned instead of SQL.
+    ''' fails or gives an ID below 1, "" is returned instead of SQL. The values go into hshParameters.
     ''' </summary>
-    Public Shared Function GetSQL_FMS_DebtorJournalDist(ByVal typDebtorJournal As cls_FMS_DebtorJournal, ByVal bExcludeTradeDebtor As Boolean, ByVal gcsiClient As Object, ByVal typConnection As clsConnectionVars) As String
+    Public Shared Function GetSQL_FMS_DebtorJournalDist(ByVal typDebtorJournal As cls_FMS_DebtorJournal, ByVal bExcludeTradeDebtor As Boolean, ByVal gcsiClient As Object, ByVal typConnection As clsConnectionVars, ByVal hshParameters As Hashtable) As String
         Dim strSQL As String = ""
         Dim lDebtorsGLLocationID As Long
         Dim lDebtorsGLAccountID As Long
@@ -334,21 +334,29 @@ Partial Public Class clsDebtorJournalDistribution
             strSQL &= " FROM [FMS_DebtorJournalDist] "
             strSQL &= " LEFT JOIN [FMS_GL_Location] ON [FMS_GL_Location].[ID] = [FMS_DebtorJournalDist].[GL_LocationID] "
             strSQL &= " LEFT JOIN [FMS_GL_Location_ML] ON [FMS_GL_Location_ML].[GL_LocationID] = [FMS_GL_Location].[ID] "
-            strSQL &= " AND [FMS_GL_Location_ML].[LanguageID] = " & sysInfo.CurrentLanguageID
+            strSQL &= " AND [FMS_GL_Location_ML].[LanguageID] = @LanguageID "
             strSQL &= " LEFT JOIN [FMS_GL_Account] ON [FMS_GL_Account].[ID] = [FMS_DebtorJournalDist].[GL_AccountID] "
             strSQL &= " LEFT JOIN [FMS_Account] ON [FMS_Account].[ID] = [FMS_GL_Account].[AccountID] "
             strSQL &= " LEFT JOIN [FMS_Account_ML] ON [FMS_Account_ML].[FMS_AccountID] = [FMS_Account].[ID] "
-            strSQL &= " AND [FMS_Account_ML].[LanguageID] = " & sysInfo.CurrentLanguageID
+            strSQL &= " AND [FMS_Account_ML].[LanguageID] = @LanguageID "
             strSQL &= " ) AS [FMS_DebtorJournalDist] "
-            strSQL &= " WHERE [DebtorJournalID] = " & typDebtorJournal.ID & vbNewLine
+            strSQL &= " WHERE [DebtorJournalID] = @DebtorJournalID " & vbNewLine
+            hshParameters("@LanguageID") = sysInfo.CurrentLanguageID
+            hshParameters("@DebtorJournalID") = typDebtorJournal.ID
 
             If bExcludeTradeDebtor Then
-                strSQL &= "   AND NOT ([GL_LocationID] = " & lDebtorsGLLocationID & " AND [GL_AccountID] = " & lDebtorsGLAccountID & ") " & vbNewLine
+                strSQL &= "   AND NOT ([GL_LocationID] = @TradeLocationID AND [GL_AccountID] = @TradeAccountID) " & vbNewLine
+                hshParameters("@TradeLocationID") = lDebtorsGLLocationID
+                hshParameters("@TradeAccountID") = lDebtorsGLAccountID
                 If lDebtorsGLLocationID_ByCustGroup > 0 And lDebtorsGLAccountID_ByCustGroup > 0 Then
-                    strSQL &= "   AND NOT ([GL_LocationID] = " & lDebtorsGLLocationID_ByCustGroup & " AND [GL_AccountID] = " & lDebtorsGLAccountID_ByCustGroup & ") " & vbNewLine
+                    strSQL &= "   AND NOT ([GL_LocationID] = @GroupLocationID AND [GL_AccountID] = @GroupAccountID) " & vbNewLine
+                    hshParameters("@GroupLocationID") = lDebtorsGLLocationID_ByCustGroup
+                    hshParameters("@GroupAccountID") = lDebtorsGLAccountID_ByCustGroup
                 End If
                 If lDebtorsGLLocationID_Rounding > 0 And lDebtorsGLAccountID_Rounding > 0 Then
-                    strSQL &= "   AND NOT ([GL_LocationID] = " & lDebtorsGLLocationID_Rounding & " AND [GL_AccountID] = " & lDebtorsGLAccountID_Rounding & ") " & vbNewLine
+                    strSQL &= "   AND NOT ([GL_LocationID] = @RoundingLocationID AND [GL_AccountID] = @RoundingAccountID) " & vbNewLine
+                    hshParameters("@RoundingLocationID") = lDebtorsGLLocationID_Rounding
+                    hshParameters("@RoundingAccountID") = lDebtorsGLAccountID_Rounding
                 End If
             End If
 
@@ -363,9 +371,10 @@ Partial Public Class clsDebtorJournalDistribution
         
         Try
             Dim strSQL As String = ""
+            Dim hshParameters As New Hashtable
             
-            strSQL = GetSQL_FMS_DebtorJournalDist(typDebtorJournal, bExcludeTradeDebtor, gcsiClient, typConnection)
-            dtvDataView = typConnection.dbcConnector.GetDataView(strSQL)
+            strSQL = GetSQL_FMS_DebtorJournalDist(typDebtorJournal, bExcludeTradeDebtor, gcsiClient, typConnection, hshParameters)
+            dtvDataView = typConnection.dbcConnector.GetDataView(strSQL, hshParameters)
             
             GetGLDistributions = dtvDataView
             

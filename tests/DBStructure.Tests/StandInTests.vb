@@ -327,4 +327,34 @@ Public Class StandInTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DebtorJournalDistributionLinesAreReadWithTheirAccounts()
+        ' GetSQL_FMS_DebtorJournalDist hands its values to GetGLDistributions as parameters.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_GL_Account] ([GL_AccountNo]) VALUES ('4-1000')"))
+        Dim lAccountID As Long = dbc.Identity
+        Dim sLine As String = "INSERT INTO [FMS_DebtorJournalDist] ([DebtorJournalID], [GL_AccountID], [Description], [Amount]) VALUES (@JournalID, @AccountID, @Description, @Amount)"
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@JournalID", 8}, {"@AccountID", lAccountID}, {"@Description", "Freight"}, {"@Amount", 40D}}))
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@JournalID", 9}, {"@AccountID", lAccountID}, {"@Description", "Other journal"}, {"@Amount", 5D}}))
+
+        Dim dtvLines As DataView = clsDebtorJournalDistribution.GetGLDistributions(New cls_FMS_DebtorJournal With {.ID = 8}, False, Nothing, typConnection)
+
+        Assert.Equal("Freight|40|4-1000", String.Join(";", dtvLines.Cast(Of DataRowView)().Select(Function(r) r("Description") & "|" & CInt(r("Amount")) & "|" & r("GL_AcctNo"))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceWhoseConsignmentsHaveNoProofOfDeliveryGetsNoAttachments()
+        ' ... AND (datalength(CNH.PODImageFilename) > 0 OR PODID > 0): an empty or missing file name counts as none.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [PODImageFilename]) VALUES ('CN000001', 12, ''), ('CN000002', 12, NULL)"))
+
+        Dim lstAttachments As List(Of Net.Mail.Attachment) = clsEmail_ConsignmentPOD.GetPODInvoiceAttachments(12, Path.GetTempPath(), New List(Of Net.Mail.Attachment), typConnection, 0)
+
+        Assert.Empty(lstAttachments)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
