@@ -16,7 +16,7 @@ Public Class StandInConnection
     Shared Sub New()
         For Each typ In {GetType(TSqlGetDate), GetType(TSqlSysDateTimeOffset), GetType(TSqlLen), GetType(TSqlDateAdd), GetType(TSqlDateDiff), GetType(TSqlConvert), GetType(TSqlRight), GetType(TSqlRegexp), GetType(TSqlRaisError),
                          GetType(TSqlCall), GetType(TSqlTable), GetType(TSqlVarSet), GetType(TSqlVarGet), GetType(TSqlAdd),
-                         GetType(TSqlDatePart), GetType(TSqlYear), GetType(TSqlMonth), GetType(TSqlDay), GetType(TSqlStuff), GetType(TSqlDataLength), GetType(TSqlServerProperty)}
+                         GetType(TSqlDatePart), GetType(TSqlYear), GetType(TSqlMonth), GetType(TSqlDay), GetType(TSqlStuff), GetType(TSqlDataLength), GetType(TSqlServerProperty), GetType(TSqlStringAgg)}
             SqliteFunction.RegisterFunction(typ)
         Next
     End Sub

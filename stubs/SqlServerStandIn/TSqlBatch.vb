@@ -4,7 +4,7 @@
 ' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, SYS.TABLES, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
 ' list, + joining text, UPDATE ... SET [T.]c ... FROM and DELETE a FROM that name the target in the FROM (by the table or an alias),
 ' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
-' CROSS / OUTER APPLY, FOR XML PATH(''), variables set inside a statement, the database's functions and EXEC of its
+' CROSS / OUTER APPLY, FOR XML PATH(''), STRING_AGG ... WITHIN GROUP, WHILE and cursors, variables set inside a statement, the database's functions and EXEC of its
 ' procedures (TSqlRoutines)). SQLite runs the result.
 
 Friend Enum TokenKind
@@ -787,6 +787,39 @@ Friend Module TSqlBatch
                     lst.RemoveRange(i, iNext - i + 1)
                 End If
                 Continue While
+            ElseIf tok.IsWord("STRING_AGG") AndAlso bCall Then
+                ' STRING_AGG(value, separator) [WITHIN GROUP (ORDER BY key [ASC|DESC], ...)]: SQLite's aggregates take no
+                ' order, so TSQL_STRING_AGG(value, separator, 'A' or 'D' a key, key, ...) sorts the group's values itself.
+                Dim iClose = MatchingParen(lst, iNext)
+                Dim lstArgs = SplitTopLevel(lst, iNext + 1, iClose - 1)
+                Dim iEnd As Integer = iClose
+                Dim sDirections As String = ""
+                Dim lstKeys As New List(Of List(Of Token))
+                Dim iWithin = NextSignificant(lst, iClose)
+                If iWithin >= 0 AndAlso lst(iWithin).IsWord("WITHIN") Then
+                    Dim iOpen = lst.FindIndex(iWithin, Function(t) t.IsSymbol("("))
+                    iEnd = MatchingParen(lst, iOpen)
+                    Dim iBy = lst.FindIndex(iOpen, Function(t) t.IsWord("BY"))
+                    For Each lstKey In SplitTopLevel(lst, iBy + 1, iEnd - 1)
+                        Dim iLast = PrevSignificant(lstKey, lstKey.Count)
+                        sDirections &= If(lstKey(iLast).IsWord("DESC"), "D", "A")
+                        If lstKey(iLast).IsWord("ASC", "DESC") Then lstKey = lstKey.GetRange(0, iLast)
+                        lstKeys.Add(lstKey)
+                    Next
+                End If
+                Dim lstCall As New List(Of Token) From {New Token(TokenKind.Word, "TSQL_STRING_AGG"), New Token(TokenKind.Symbol, "(")}
+                lstCall.AddRange(lstArgs(0))
+                lstCall.Add(New Token(TokenKind.Symbol, ","))
+                lstCall.AddRange(lstArgs(1))
+                lstCall.Add(New Token(TokenKind.Symbol, ","))
+                lstCall.Add(New Token(TokenKind.Text, "'" & sDirections & "'"))
+                For Each lstKey In lstKeys
+                    lstCall.Add(New Token(TokenKind.Symbol, ","))
+                    lstCall.AddRange(lstKey)
+                Next
+                lstCall.Add(New Token(TokenKind.Symbol, ")"))
+                lst.RemoveRange(i, iEnd - i + 1)
+                lst.InsertRange(i, lstCall)
             ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "IFNULL")
             ElseIf tok.IsWord("DATEADD", "DATEDIFF", "DATEPART") AndAlso bCall Then

@@ -1,5 +1,5 @@
 ' Stands in for SQL Server's built-in functions that SQLite lacks (GETDATE, SYSDATETIMEOFFSET, DATEADD,
-' DATEDIFF, DATEPART, YEAR, MONTH, DAY, LEN, CONVERT, RIGHT, STUFF, DATALENGTH, SERVERPROPERTY, REGEXP for LIKE
+' DATEDIFF, DATEPART, YEAR, MONTH, DAY, LEN, CONVERT, RIGHT, STUFF, DATALENGTH, SERVERPROPERTY, STRING_AGG, REGEXP for LIKE
 ' with [ ] classes, RAISERROR), added to SQLite as functions of the same name, and for what the stand-in's
 ' rewriting calls: the database's functions (TSQL_CALL, TSQL_TABLE), variables set row by row (TSQL_SETVAR,
 ' TSQL_GETVAR) and + where the batch doesn't show text or numbers (TSQL_ADD). Dates travel as ISO text, as
@@ -498,5 +498,43 @@ Public Class TSqlServerProperty
             Case "servername", "machinename", "computernamephysicalnetbios" : Return Environment.MachineName
             Case Else : Return DBNull.Value
         End Select
+    End Function
+End Class
+
+''' <summary>
+''' TSQL_STRING_AGG(value, separator, directions, key, ...): T-SQL's STRING_AGG(value, separator) [WITHIN GROUP
+''' (ORDER BY key [DESC], ...)], which the rewriting of the batch gives (directions: one A or D a key). The group's
+''' values that are not NULL, as text joined by the separator in the keys' order (NULLs first, as SQL Server sorts
+''' them); NULL where there are none.
+''' </summary>
+<SqliteFunction(Name:="TSQL_STRING_AGG", Arguments:=-1, FuncType:=FunctionType.Aggregate)>
+Public Class TSqlStringAgg
+    Inherits SqliteFunction
+
+    Public Overrides Sub [Step](args() As Object, stepNumber As Integer, ByRef contextData As Object)
+        If contextData Is Nothing Then contextData = New List(Of Object())
+        If Not IsNull(args(0)) Then CType(contextData, List(Of Object())).Add(CType(args.Clone(), Object()))
+    End Sub
+
+    Public Overrides Function Final(contextData As Object) As Object
+        Dim lstRows = TryCast(contextData, List(Of Object()))
+        If lstRows Is Nothing OrElse lstRows.Count = 0 Then Return DBNull.Value
+        Dim sDirections As String = Convert.ToString(lstRows(0)(2), CultureInfo.InvariantCulture)
+        Dim lstOrdered = lstRows.Select(Function(aoRow, iRow) New With {aoRow, iRow}).ToList()
+        lstOrdered.Sort(Function(a, b)
+                            For k As Integer = 0 To sDirections.Length - 1
+                                Dim iCompare As Integer = CompareKeys(a.aoRow(3 + k), b.aoRow(3 + k))
+                                If iCompare <> 0 Then Return If(sDirections(k) = "D"c, -iCompare, iCompare)
+                            Next
+                            Return a.iRow.CompareTo(b.iRow)
+                        End Function)
+        Return String.Join(Convert.ToString(lstRows(0)(1), CultureInfo.InvariantCulture),
+                           lstOrdered.Select(Function(x) Convert.ToString(x.aoRow(0), CultureInfo.InvariantCulture)))
+    End Function
+
+    Private Shared Function CompareKeys(o1 As Object, o2 As Object) As Integer
+        If IsNull(o1) OrElse IsNull(o2) Then Return If(IsNull(o1), 0, 1) - If(IsNull(o2), 0, 1)
+        If TypeOf o1 Is String OrElse TypeOf o2 Is String Then Return String.Compare(Convert.ToString(o1, CultureInfo.InvariantCulture), Convert.ToString(o2, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)
+        Return Convert.ToDouble(o1, CultureInfo.InvariantCulture).CompareTo(Convert.ToDouble(o2, CultureInfo.InvariantCulture))
     End Function
 End Class

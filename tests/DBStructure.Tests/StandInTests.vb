@@ -357,4 +357,21 @@ Public Class StandInTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub StringAggJoinsEachGroupsValuesInItsWithinGroupOrder()
+        ' STRING_AGG(x, sep) WITHIN GROUP (ORDER BY ...), as manufacturing's FML_MasterBatchGetSubBatches (db/schema.sql) sends it.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddParam(typConnection, "GRADE", "B", 1)
+        AddParam(typConnection, "GRADE", "A", 1)
+        AddParam(typConnection, "GRADE", "C", 2)
+        AddParam(typConnection, "SIZE", "S", 1)
+
+        Dim dtbGroups As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [Param], STRING_AGG(CAST([Code] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [NumField1] DESC, [Code]) AS [Codes], " &
+                                                                             "ISNULL(STRING_AGG([Description], '-'), '') AS [Any] FROM [Param] WHERE [Param] IN ('GRADE', 'SIZE') GROUP BY [Param] ORDER BY [Param]")
+
+        Assert.Equal("GRADE|C,A,B;SIZE|S", Rows(dtbGroups.DefaultView.ToTable(False, "Param", "Codes")))
+        Assert.Equal(3, dtbGroups.Rows(0)("Any").ToString().Split("-"c).Length)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
