@@ -180,7 +180,7 @@ Public Class clsCRM_Category_FunctionGroup
 				sSQL += " WHERE "
 				sSQL += " [ID] "
 				sSQL += " = "
-				sSQL += .ID
+				sSQL &= .ID
 			End With
 
 		Catch excError As Exception

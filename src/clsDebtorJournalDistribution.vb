@@ -170,7 +170,7 @@ Partial Public Class clsDebtorJournalDistribution
             strSQL += " WHERE "
             strSQL += " [ID] "
             strSQL += " = "
-            strSQL += typList.ID
+            strSQL &= typList.ID
             
             typList = Nothing
             

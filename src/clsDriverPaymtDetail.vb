@@ -182,7 +182,7 @@ Public Class clsDriverPaymtDetail
 				sReturn += " WHERE "
 				sReturn += " [ID] "
 				sReturn += " = "
-				sReturn += .ID
+				sReturn &= .ID
 			End With
 		Catch ex As Exception
 			sReturn = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod().Name & "'"
@@ -212,7 +212,7 @@ Public Class clsDriverPaymtDetail
 				sReturn += " WHERE "
 				sReturn += " [ID] "
 				sReturn += " = "
-				sReturn += .ID
+				sReturn &= .ID
 			End With
 		Catch ex As Exception
 			sReturn = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod().Name & "'"

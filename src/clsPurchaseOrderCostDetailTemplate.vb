@@ -181,7 +181,7 @@ Public Class clsPurchaseOrderCostDetailTemplate
                 sSQL += " WHERE "
                 sSQL += " [ID] "
                 sSQL += " = "
-                sSQL += .ID
+                sSQL &= .ID
             End With
         Catch ex As Exception
             sSQL = "EXEC LogCriticalError '" & Reflection.MethodBase.GetCurrentMethod().Name & "'"
