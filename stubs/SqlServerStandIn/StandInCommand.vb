@@ -159,10 +159,11 @@ Public Class StandInCommand
                         dicVariables(kv.Key) = If(oValue, DBNull.Value)
                     Next
                 Case StatementKind.Sql
+                    Dim asProbe As String() = ProbeTypes(st, dicVariables)
                     Using cmd = NewSqliteCommand(st.Sql, dicVariables)
                         Using rdr = cmd.ExecuteReader()
                             If rdr.FieldCount > 0 Then
-                                ds.Tables.Add(ReadTable(rdr, "Table" & If(ds.Tables.Count = 0, "", ds.Tables.Count.ToString())))
+                                ds.Tables.Add(ReadTable(rdr, "Table" & If(ds.Tables.Count = 0, "", ds.Tables.Count.ToString()), ColumnTypes(st, asProbe, rdr.FieldCount)))
                             ElseIf rdr.RecordsAffected >= 0 Then
                                 iAffected = Math.Max(iAffected, 0) + rdr.RecordsAffected
                             End If
@@ -354,11 +355,85 @@ Public Class StandInCommand
         Return New TSqlConvert().Invoke({rtn.ReturnType, RunFunction(db, rtn, aoArguments, New DataSet)})
     End Function
 
-    Private Shared Function ReadTable(rdr As SqliteDataReader, sName As String) As DataTable
+    ''' <summary>The declared types of the columns of the statement's TypeProbe, as SQLite names them; Nothing without one.</summary>
+    Private Function ProbeTypes(st As TSqlStatement, dicVariables As Dictionary(Of String, Object)) As String()
+        If st.TypeProbe Is Nothing Then Return Nothing
+        Using cmd = NewSqliteCommand(st.TypeProbe, dicVariables)
+            Using rdr = cmd.ExecuteReader()
+                Dim asTypes(rdr.FieldCount - 1) As String
+                For k As Integer = 0 To rdr.FieldCount - 1
+                    asTypes(k) = rdr.GetDataTypeName(k)
+                Next
+                Return asTypes
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The type that SQL Server gives each of the iCount result columns where SQLite gives none (TSqlStatement.ColumnTypes),
+    ''' else Nothing: the items before a star take the first columns, those after it the last.
+    ''' </summary>
+    Private Function ColumnTypes(st As TSqlStatement, asProbe As String(), iCount As Integer) As Type()
+        Dim atyp(iCount - 1) As Type
+        If st.ColumnTypes Is Nothing Then Return atyp
+        Dim lst = st.ColumnTypes
+        Dim iFirstStar As Integer = lst.IndexOf("*")
+        Dim iLastStar As Integer = lst.LastIndexOf("*")
+        If iFirstStar < 0 AndAlso lst.Count <> iCount Then Return atyp
+        For k As Integer = 0 To lst.Count - 1
+            Dim iColumn As Integer = k
+            If iFirstStar >= 0 AndAlso k > iLastStar Then iColumn = iCount - (lst.Count - k)
+            If (iFirstStar >= 0 AndAlso k >= iFirstStar AndAlso k <= iLastStar) OrElse iColumn < 0 OrElse iColumn >= iCount OrElse lst(k) Is Nothing Then Continue For
+            Dim sType As String = lst(k)
+            If sType.StartsWith("@probe ") Then
+                sType = asProbe(CInt(sType.Substring(7)))
+            ElseIf sType.StartsWith("@function ") Then
+                Dim sDefinition As String = Database.RoutineDefinition(sType.Substring(10))
+                Dim rtn = If(sDefinition Is Nothing, Nothing, TSqlRoutines.ReadRoutine(sDefinition))
+                sType = If(rtn Is Nothing OrElse rtn.IsProcedure OrElse rtn.IsTableFunction, Nothing, rtn.ReturnType)
+            End If
+            atyp(iColumn) = ClrType(sType)
+        Next
+        Return atyp
+    End Function
+
+    ''' <summary>The .NET type of a T-SQL type's values, as the provider gives a table's column of that type; Nothing for others.</summary>
+    Private Shared Function ClrType(sType As String) As Type
+        If sType Is Nothing Then Return Nothing
+        Dim sName As String = sType.Split("("c)(0).Replace("[", "").Replace("]", "").Trim().ToUpperInvariant()
+        Select Case sName
+            Case "DATETIME", "DATETIME2", "SMALLDATETIME", "DATE" : Return GetType(DateTime)
+            Case "INT" : Return GetType(Integer)
+            Case "BIGINT", "INTEGER" : Return GetType(Long)
+            Case "SMALLINT" : Return GetType(Short)
+            Case "TINYINT" : Return GetType(Byte)
+            Case "BIT" : Return GetType(Boolean)
+            Case "DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY" : Return GetType(Decimal)
+            Case "FLOAT" : Return GetType(Double)
+            Case "REAL" : Return GetType(Single)
+            Case "CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT" : Return GetType(String)
+            Case Else : Return Nothing
+        End Select
+    End Function
+
+    ''' <summary>A SQLite value as a value of the type (ClrType), as SQL Server gives it.</summary>
+    Private Shared Function ToClrValue(oValue As Object, typ As Type) As Object
+        If TSqlDates.IsNull(oValue) Then Return DBNull.Value
+        If typ Is GetType(DateTime) Then Return TSqlDates.ToDate(oValue)
+        If typ Is GetType(String) Then Return Convert.ToString(oValue, Globalization.CultureInfo.InvariantCulture)
+        If typ Is GetType(Boolean) Then
+            If TypeOf oValue Is String Then Return CStr(oValue).Trim().Equals("true", StringComparison.OrdinalIgnoreCase) OrElse (IsNumeric(oValue) AndAlso Val(oValue) <> 0)
+            Return Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture) <> 0
+        End If
+        If TypeOf oValue Is Double AndAlso (typ Is GetType(Integer) OrElse typ Is GetType(Long) OrElse typ Is GetType(Short) OrElse typ Is GetType(Byte)) Then oValue = Math.Truncate(CDbl(oValue))
+        Return Convert.ChangeType(oValue, typ, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Private Shared Function ReadTable(rdr As SqliteDataReader, sName As String, atypColumns As Type()) As DataTable
         Dim tbl As New DataTable(sName)
         Dim bRow As Boolean = rdr.Read()
         For i As Integer = 0 To rdr.FieldCount - 1
-            Dim typ As Type = rdr.GetFieldType(i)
+            Dim typ As Type = If(atypColumns(i), rdr.GetFieldType(i))
             If typ Is Nothing OrElse typ Is GetType(DBNull) Then typ = GetType(Object)
             Dim sColumn As String = rdr.GetName(i)
             Dim sUnique As String = sColumn
@@ -372,6 +447,9 @@ Public Class StandInCommand
         While bRow
             Dim aoValues(rdr.FieldCount - 1) As Object
             rdr.GetValues(aoValues)
+            For i As Integer = 0 To aoValues.Length - 1
+                If atypColumns(i) IsNot Nothing Then aoValues(i) = ToClrValue(aoValues(i), atypColumns(i))
+            Next
             tbl.Rows.Add(aoValues)
             bRow = rdr.Read()
         End While

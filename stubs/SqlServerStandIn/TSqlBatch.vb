@@ -72,6 +72,14 @@ Friend Class TSqlStatement
     Public Arguments As New List(Of TSqlArgument)
     ''' <summary>For a cursor's statements: the cursor's name.</summary>
     Public Cursor As String
+    ''' <summary>
+    ''' For a SELECT, each item of its list: the T-SQL type SQL Server gives it where SQLite's result carries none
+    ''' (CAST or CONVERT to a type; "@function F" for the database's function F; "@probe k" for ISNULL of a column,
+    ''' whose declared type is column k of TypeProbe), "*" for a star, else Nothing. Nothing where no item has one.
+    ''' </summary>
+    Public ColumnTypes As List(Of String)
+    ''' <summary>SELECT of the columns that ISNULL items take their type from, over the statement's FROM, with no rows.</summary>
+    Public TypeProbe As String
 End Class
 
 Friend Module TSqlBatch
@@ -562,7 +570,121 @@ Friend Module TSqlBatch
 
         st.Kind = StatementKind.Sql
         st.Sql = Rewrite(lstTokens)
+        If tokFirst.IsWord("SELECT", "WITH") Then ReadColumnTypes(lstTokens, st)
         Return st
+    End Function
+
+    ''' <summary>
+    ''' The types of the outer SELECT's items that SQL Server types and SQLite doesn't (TSqlStatement.ColumnTypes):
+    ''' SQLite gives an expression's value with no declared type, where SQL Server gives CAST's or CONVERT's type,
+    ''' a function's RETURNS type, and ISNULL its first argument's type.
+    ''' </summary>
+    Private Sub ReadColumnTypes(lst As List(Of Token), st As TSqlStatement)
+        Dim iSelect As Integer = -1, iDepth As Integer = 0
+        For j As Integer = 0 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsWord("SELECT") Then iSelect = j : Exit For
+        Next
+        If iSelect < 0 Then Exit Sub
+        Dim lstTypes As New List(Of String)
+        Dim lstProbe As New List(Of List(Of Token))
+        Dim iFrom As Integer = -1
+        Dim iItem = FirstSelectItem(lst, iSelect)
+        While iItem >= 0
+            Dim iEnd As Integer = lst.Count
+            Dim bMore As Boolean = False
+            iDepth = 0
+            For j As Integer = iItem To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth < 0 OrElse (iDepth = 0 AndAlso lst(j).IsWord(_SelectListEnds)) Then iEnd = j : Exit For
+                If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iEnd = j : bMore = True : Exit For
+            Next
+            lstTypes.Add(ItemType(lst.GetRange(iItem, iEnd - iItem), lstProbe))
+            If Not bMore Then
+                If iEnd < lst.Count AndAlso lst(iEnd).IsWord("FROM") Then iFrom = iEnd
+                Exit While
+            End If
+            iItem = NextSignificant(lst, iEnd)
+        End While
+        If lstTypes.TrueForAll(Function(s) s Is Nothing OrElse s = "*") Then Exit Sub
+        st.ColumnTypes = lstTypes
+        If lstProbe.Count = 0 Then Exit Sub
+        ' The probe's FROM runs to the statement's ORDER BY (which may name the list's aliases) or next SELECT.
+        Dim lstProbeSql As New List(Of Token) From {New Token(TokenKind.Word, "SELECT"), New Token(TokenKind.Space, " ")}
+        For k As Integer = 0 To lstProbe.Count - 1
+            If k > 0 Then lstProbeSql.Add(New Token(TokenKind.Symbol, ","))
+            lstProbeSql.AddRange(lstProbe(k))
+        Next
+        If iFrom >= 0 Then
+            Dim iTo As Integer = lst.Count
+            iDepth = 0
+            For j As Integer = iFrom To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord("ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION") Then iTo = j : Exit For
+            Next
+            lstProbeSql.Add(New Token(TokenKind.Space, " "))
+            lstProbeSql.AddRange(lst.GetRange(iFrom, iTo - iFrom))
+        End If
+        st.TypeProbe = Rewrite(lstProbeSql) & " LIMIT 0"
+    End Sub
+
+    ''' <summary>The type of one item of a SELECT list ([alias =] expression [[AS] alias]), as ColumnTypes holds it.</summary>
+    Private Function ItemType(lstItem As List(Of Token), lstProbe As List(Of List(Of Token))) As String
+        Dim iStart = NextSignificant(lstItem, -1)
+        If iStart < 0 Then Return Nothing
+        Dim iLast = PrevSignificant(lstItem, lstItem.Count)
+        If lstItem(iLast).IsSymbol("*") Then Return "*"
+        Dim iEquals = NextSignificant(lstItem, iStart)
+        If (lstItem(iStart).Kind = TokenKind.Name OrElse (lstItem(iStart).Kind = TokenKind.Word AndAlso Not lstItem(iStart).Text.StartsWith("@"))) AndAlso
+           iEquals >= 0 AndAlso lstItem(iEquals).IsSymbol("=") Then iStart = NextSignificant(lstItem, iEquals)
+        Dim iEnd = TermEnd(lstItem, iStart)
+        If iEnd < 0 Then Return Nothing
+        ' Nothing may follow the term but its alias.
+        Dim iAfter = NextSignificant(lstItem, iEnd)
+        If iAfter >= 0 AndAlso lstItem(iAfter).IsWord("AS") Then iAfter = NextSignificant(lstItem, iAfter)
+        If iAfter >= 0 AndAlso iAfter <> iLast Then Return Nothing
+        Return TermType(lstItem.GetRange(iStart, iEnd - iStart + 1), False, lstProbe)
+    End Function
+
+    ''' <summary>
+    ''' The type of a term: CAST's or CONVERT's type, a database function's, GETDATE's, ISNULL's first argument's and DATEADD's date's; of a
+    ''' column only as that argument (bColumn), for elsewhere SQLite gives a column's declared type itself.
+    ''' </summary>
+    Private Function TermType(lstTerm As List(Of Token), bColumn As Boolean, lstProbe As List(Of List(Of Token))) As String
+        Dim iFirst = NextSignificant(lstTerm, -1)
+        Dim iOpen = lstTerm.FindIndex(Function(t) t.IsSymbol("("))
+        If iOpen < 0 Then
+            If Not bColumn OrElse lstTerm(iFirst).Text.StartsWith("@") OrElse Not (lstTerm(iFirst).Kind = TokenKind.Name OrElse lstTerm(iFirst).Kind = TokenKind.Word) Then Return Nothing
+            lstProbe.Add(lstTerm)
+            Return "@probe " & (lstProbe.Count - 1)
+        End If
+        Dim iClose = MatchingParen(lstTerm, iOpen)
+        Dim lstArgs = SplitTopLevel(lstTerm, iOpen + 1, iClose - 1)
+        If lstTerm(iFirst).IsWord("CAST") Then
+            Dim lstArg = lstArgs(0)
+            Dim iAs = lstArg.FindLastIndex(Function(t) t.IsWord("AS"))
+            If iAs < 0 Then Return Nothing
+            Return lstArg(NextSignificant(lstArg, iAs)).Text
+        ElseIf lstTerm(iFirst).IsWord("CONVERT") Then
+            Return lstArgs(0)(NextSignificant(lstArgs(0), -1)).Text
+        ElseIf lstTerm(iFirst).IsWord("GETDATE") Then
+            Return "DATETIME"
+        ElseIf (lstTerm(iFirst).IsWord("ISNULL") AndAlso lstArgs.Count = 2) OrElse (lstTerm(iFirst).IsWord("DATEADD") AndAlso lstArgs.Count = 3) Then
+            ' ISNULL(x, y) and DATEADD(part, n, x) take x's type.
+            Dim lstArg = lstArgs(If(lstArgs.Count = 3, 2, 0))
+            Dim iArg = NextSignificant(lstArg, -1)
+            If iArg < 0 OrElse TermEnd(lstArg, iArg) <> PrevSignificant(lstArg, lstArg.Count) Then Return Nothing
+            Return TermType(lstArg.GetRange(iArg, lstArg.Count - iArg), True, lstProbe)
+        End If
+        Dim iDot = NextSignificant(lstTerm, iFirst)
+        If iDot >= 0 AndAlso lstTerm(iDot).IsSymbol(".") AndAlso TSqlRoutines.PlainName(lstTerm(iFirst).Text).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then
+            Dim iName = iFirst
+            Return "@function " & TSqlRoutines.ReadName(lstTerm, iName)
+        End If
+        Return Nothing
     End Function
 
     ''' <summary>

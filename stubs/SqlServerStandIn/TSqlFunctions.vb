@@ -29,6 +29,8 @@ Friend Module TSqlDates
         ' A time alone (e.g. from style 8) is that time on SQL Server's day 0, 1900-01-01.
         Dim ts As TimeSpan
         If sValue.Contains(":") AndAlso TimeSpan.TryParse(sValue, CultureInfo.InvariantCulture, ts) Then Return New DateTime(1900, 1, 1).Add(ts)
+        ' 'yyyyMMdd': SQL Server's unseparated date, read so whatever the language.
+        If sValue.Length = 8 AndAlso sValue.All(AddressOf Char.IsDigit) Then Return DateTime.ParseExact(sValue, "yyyyMMdd", CultureInfo.InvariantCulture)
         Return DateTime.Parse(sValue, CultureInfo.InvariantCulture)
     End Function
 
