@@ -1292,7 +1292,7 @@ Friend Module TSqlBatch
 
     Private ReadOnly _SelectListEnds As String() = {"FROM", "INTO", "WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION"}
 
-    ''' <summary>In the SELECT list from iSelect, T-SQL's "[alias] = expression" becomes "expression AS [alias]".</summary>
+    ''' <summary>In the SELECT list from iSelect, T-SQL's "[alias] = expression" becomes "expression AS [alias]", and T.col "T.col AS col".</summary>
     Private Sub RewriteAliases(lst As List(Of Token), iSelect As Integer)
         Dim iItem = NextSignificant(lst, iSelect)
         If iItem >= 0 AndAlso lst(iItem).IsWord("DISTINCT", "ALL") Then iItem = NextSignificant(lst, iItem)
@@ -1322,11 +1322,30 @@ Friend Module TSqlBatch
                 lst(iItem) = New Token(TokenKind.Space, " ")
                 lst(iEquals) = New Token(TokenKind.Space, " ")
                 iEnd += 1
+            ElseIf IsQualifiedColumn(lst, iItem, PrevSignificant(lst, iEnd)) Then
+                ' T.col: SQL Server's ORDER BY finds col among the list's names first; SQLite's only among its aliases.
+                lst.Insert(iEnd, New Token(TokenKind.Word, " AS " & lst(PrevSignificant(lst, iEnd)).Text & " "))
+                iEnd += 1
             End If
             If Not bMore Then Exit Sub
             iItem = NextSignificant(lst, iEnd)
         End While
     End Sub
+
+    ''' <summary>True where tokens iStart..iEnd are a column named with its table (T.col, dbo.T.col), and no more.</summary>
+    Private Function IsQualifiedColumn(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        Dim iParts As Integer = 0
+        Dim j As Integer = iStart
+        While True
+            If lst(j).Kind <> TokenKind.Name AndAlso (lst(j).Kind <> TokenKind.Word OrElse lst(j).IsWord(_NotTerms) OrElse lst(j).Text.StartsWith("@")) Then Return False
+            iParts += 1
+            If j = iEnd Then Return iParts > 1
+            Dim iDot = NextSignificant(lst, j)
+            If iDot < 0 OrElse iDot >= iEnd OrElse Not lst(iDot).IsSymbol(".") Then Return False
+            j = NextSignificant(lst, iDot)
+        End While
+        Return False
+    End Function
 
     ''' <summary>Words that end a term of an expression rather than name a column.</summary>
     Private ReadOnly _NotTerms As String() = {"SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "WHEN", "THEN", "ELSE", "CASE", "END",

@@ -275,6 +275,8 @@ Public Class StandInTests
         Dim dtbPlanning As DataTable = dbc.GetDataTable("SELECT [ID], [StatusID], [LocationReferenceTypeID], [LocationReferenceID], [InProposedFlag], [OutActualFlag] FROM [TMS_ConsignmentPlanning] ORDER BY [ID]")
         Assert.Equal(String.Join("|", lPlanningID, lCompletedID, 0, 0, 0, 1) & ";" & String.Join("|", lPlanningID + 1, lProposedID, lDepotLocationID, 4, 1, 0), Rows(dtbPlanning))
         Assert.Equal(String.Join("|", lPlanningID, lPlanningID + 1, lPickedUpID), Rows(dbc.GetDataTable("SELECT [PrevPlanningID], [NextPlanningID], [LineStatusID] FROM [TMS_ManifestLine]")))
+        ' UPDATE TMS_Consignment SET ... FROM TMS_ManifestLine AS MTRK INNER JOIN TMS_Consignment ...: the pickup is dated, the status of a consignment not delivered direct stays.
+        Assert.Equal("1|0", Rows(dbc.GetDataTable("SELECT CASE WHEN [ActualPickupDate] IS NULL THEN 0 ELSE 1 END, [PhysicalStatusID] FROM [TMS_Consignment]")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
