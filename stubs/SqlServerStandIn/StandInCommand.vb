@@ -197,6 +197,8 @@ Public Class StandInCommand
                     End Using
                 Case StatementKind.Exec
                     RunProcedure(st, ds, dicVariables, iAffected)
+                Case StatementKind.SelectInto
+                    RunSelectInto(st, dicVariables, iAffected)
                 Case StatementKind.OutputInto
                     ' OUTPUT ... INTO: the rows the statement returns are written into the table.
                     Dim lstRows As New List(Of Object())
@@ -370,16 +372,16 @@ Public Class StandInCommand
     End Function
 
     ''' <summary>
-    ''' The type that SQL Server gives each of the iCount result columns where SQLite gives none (TSqlStatement.ColumnTypes),
+    ''' The T-SQL type that SQL Server gives each of the iCount result columns where SQLite gives none (TSqlStatement.ColumnTypes),
     ''' else Nothing: the items before a star take the first columns, those after it the last.
     ''' </summary>
-    Private Function ColumnTypes(st As TSqlStatement, asProbe As String(), iCount As Integer) As Type()
-        Dim atyp(iCount - 1) As Type
-        If st.ColumnTypes Is Nothing Then Return atyp
+    Private Function ColumnTypeNames(st As TSqlStatement, asProbe As String(), iCount As Integer) As String()
+        Dim asTypes(iCount - 1) As String
+        If st.ColumnTypes Is Nothing Then Return asTypes
         Dim lst = st.ColumnTypes
         Dim iFirstStar As Integer = lst.IndexOf("*")
         Dim iLastStar As Integer = lst.LastIndexOf("*")
-        If iFirstStar < 0 AndAlso lst.Count <> iCount Then Return atyp
+        If iFirstStar < 0 AndAlso lst.Count <> iCount Then Return asTypes
         For k As Integer = 0 To lst.Count - 1
             Dim iColumn As Integer = k
             If iFirstStar >= 0 AndAlso k > iLastStar Then iColumn = iCount - (lst.Count - k)
@@ -392,10 +394,41 @@ Public Class StandInCommand
                 Dim rtn = If(sDefinition Is Nothing, Nothing, TSqlRoutines.ReadRoutine(sDefinition))
                 sType = If(rtn Is Nothing OrElse rtn.IsProcedure OrElse rtn.IsTableFunction, Nothing, rtn.ReturnType)
             End If
-            atyp(iColumn) = ClrType(sType)
+            asTypes(iColumn) = sType
         Next
-        Return atyp
+        Return asTypes
     End Function
+
+    ''' <summary>The .NET types of ColumnTypeNames.</summary>
+    Private Function ColumnTypes(st As TSqlStatement, asProbe As String(), iCount As Integer) As Type()
+        Return Array.ConvertAll(ColumnTypeNames(st, asProbe, iCount), AddressOf ClrType)
+    End Function
+
+    ''' <summary>
+    ''' SELECT ... INTO T: T is made with the columns of the SELECT, each of the type that SQL Server gives it (the declared
+    ''' type of a column as SQLite gives it through the query, else ColumnTypeNames), and takes its rows; #T is a temporary table.
+    ''' </summary>
+    Private Sub RunSelectInto(st As TSqlStatement, dicVariables As Dictionary(Of String, Object), ByRef iAffected As Integer)
+        Dim asProbe As String() = ProbeTypes(st, dicVariables)
+        Dim lstColumns As New List(Of String)
+        Using cmd = NewSqliteCommand("SELECT * FROM (" & st.Sql & ") LIMIT 0", dicVariables)
+            Using rdr = cmd.ExecuteReader()
+                Dim asHints As String() = ColumnTypeNames(st, asProbe, rdr.FieldCount)
+                For k As Integer = 0 To rdr.FieldCount - 1
+                    Dim sType As String = rdr.GetDataTypeName(k)
+                    If String.IsNullOrEmpty(sType) Then sType = If(asHints(k), "")
+                    lstColumns.Add("[" & rdr.GetName(k).Replace("]", "]]") & "] " & sType)
+                Next
+            End Using
+        End Using
+        Dim bTemporary As Boolean = TSqlRoutines.PlainName(st.Routine).StartsWith("#")
+        Using cmd = NewSqliteCommand("CREATE " & If(bTemporary, "TEMP ", "") & "TABLE " & st.Routine & " (" & String.Join(", ", lstColumns) & ")", dicVariables)
+            cmd.ExecuteNonQuery()
+        End Using
+        Using cmd = NewSqliteCommand("INSERT INTO " & st.Routine & " " & st.Sql, dicVariables)
+            iAffected = Math.Max(iAffected, 0) + cmd.ExecuteNonQuery()
+        End Using
+    End Sub
 
     ''' <summary>The .NET type of a T-SQL type's values, as the provider gives a table's column of that type; Nothing for others.</summary>
     Private Shared Function ClrType(sType As String) As Type

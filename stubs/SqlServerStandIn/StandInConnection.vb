@@ -16,7 +16,7 @@ Public Class StandInConnection
     Shared Sub New()
         For Each typ In {GetType(TSqlGetDate), GetType(TSqlSysDateTimeOffset), GetType(TSqlLen), GetType(TSqlDateAdd), GetType(TSqlDateDiff), GetType(TSqlConvert), GetType(TSqlRight), GetType(TSqlRegexp), GetType(TSqlRaisError),
                          GetType(TSqlCall), GetType(TSqlTable), GetType(TSqlVarSet), GetType(TSqlVarGet), GetType(TSqlAdd),
-                         GetType(TSqlDatePart), GetType(TSqlYear), GetType(TSqlMonth), GetType(TSqlDay), GetType(TSqlStuff), GetType(TSqlDataLength), GetType(TSqlServerProperty), GetType(TSqlStringAgg)}
+                         GetType(TSqlDatePart), GetType(TSqlYear), GetType(TSqlMonth), GetType(TSqlDay), GetType(TSqlStuff), GetType(TSqlDataLength), GetType(TSqlServerProperty), GetType(TSqlObjectProperty), GetType(TSqlStringAgg), GetType(TSqlAsDateOf)}
             SqliteFunction.RegisterFunction(typ)
         Next
     End Sub
@@ -148,6 +148,8 @@ Friend Class StandInDatabase
                 Finally
                     Opening = Nothing
                 End Try
+                ' The routines' table is there from the start, so that sys.objects can read it.
+                db.Run(TSqlRoutines.RoutineTableDefinition)
                 _dicOpen(sKey) = db
             End If
             db._iOpenCount += 1

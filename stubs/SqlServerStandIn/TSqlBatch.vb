@@ -5,7 +5,9 @@
 ' list, + joining text, UPDATE ... SET [T.]c ... FROM and DELETE a FROM that name the target in the FROM (by the table or an alias),
 ' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
 ' CROSS / OUTER APPLY, FOR XML PATH(''), STRING_AGG ... WITHIN GROUP, WHILE and cursors, variables set inside a statement, the database's functions and EXEC of its
-' procedures (TSqlRoutines)). SQLite runs the result.
+' procedures (TSqlRoutines), TOP 100 PERCENT, #temporary tables and SELECT ... INTO, SYS.OBJECTS, sysobjects and syscomments, ALTER VIEW,
+' a select item T.col named col for ORDER BY, text written from a date compared with a column as a date). SQLite runs the result; the
+' types SQL Server gives a SELECT's expressions (CAST, CONVERT, functions, ISNULL) go with the statement (ColumnTypes).
 
 Friend Enum TokenKind
     Space
@@ -56,6 +58,8 @@ Friend Enum StatementKind
     [While]
     ''' <summary>A cursor's DECLARE (Sql: its SELECT), OPEN, FETCH [NEXT] (Variables: INTO), CLOSE or DEALLOCATE (Routine), of Cursor.</summary>
     Cursor
+    ''' <summary>SELECT ... INTO table: the table (Routine) is made with the SELECT's columns (Sql, without INTO) and takes its rows.</summary>
+    SelectInto
 End Enum
 
 ''' <summary>One statement of a batch: SQL for SQLite, or a variable step the command does itself.</summary>
@@ -522,6 +526,20 @@ Friend Module TSqlBatch
             Return st
         End If
 
+        If tokFirst.IsWord("ALTER") AndAlso lstTokens(NextSignificant(lstTokens, iFirst)).IsWord("VIEW") Then
+            ' ALTER VIEW v AS ...: SQLite alters no view; it is made anew.
+            Dim iName = NextSignificant(lstTokens, NextSignificant(lstTokens, iFirst))
+            Dim iAfter = iName
+            TSqlRoutines.ReadName(lstTokens, iAfter)
+            Dim lstCreate As New List(Of Token)(lstTokens)
+            lstCreate(iFirst) = New Token(TokenKind.Word, "CREATE")
+            st.Kind = StatementKind.IfElse
+            st.Sql = "SELECT 1"
+            st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = Rewrite(Tokenize("DROP VIEW IF EXISTS " & Join(lstTokens, iName, iAfter)))})
+            st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = Rewrite(lstCreate)})
+            Return st
+        End If
+
         If tokFirst.IsWord("DROP") Then
             Dim stDrop = TSqlRoutines.DropStatement(lstTokens, iFirst)
             If stDrop IsNot Nothing Then Return stDrop
@@ -534,6 +552,17 @@ Friend Module TSqlBatch
         End If
 
         If tokFirst.IsWord("SELECT") Then
+            Dim iInto = SelectInto(lstTokens, iFirst)
+            If iInto >= 0 Then
+                Dim iTarget = NextSignificant(lstTokens, iInto)
+                Dim lstSelect As New List(Of Token)(lstTokens)
+                lstSelect.RemoveRange(iInto, iTarget - iInto + 1)
+                st.Kind = StatementKind.SelectInto
+                st.Routine = Rewrite(lstTokens.GetRange(iTarget, 1)).Trim()
+                st.Sql = Rewrite(lstSelect)
+                ReadColumnTypes(lstSelect, st)
+                Return st
+            End If
             Dim iItem = FirstSelectItem(lstTokens, iFirst)
             If iItem >= 0 AndAlso lstTokens(iItem).Text.StartsWith("@") AndAlso NextSignificant(lstTokens, iItem) >= 0 AndAlso lstTokens(NextSignificant(lstTokens, iItem)).IsSymbol("=") Then
                 st.Kind = StatementKind.SelectVariables
@@ -572,6 +601,18 @@ Friend Module TSqlBatch
         st.Sql = Rewrite(lstTokens)
         If tokFirst.IsWord("SELECT", "WITH") Then ReadColumnTypes(lstTokens, st)
         Return st
+    End Function
+
+    ''' <summary>The INTO of SELECT list INTO table FROM ..., at the SELECT's own level; -1 where there is none.</summary>
+    Private Function SelectInto(lst As List(Of Token), iSelect As Integer) As Integer
+        Dim iDepth As Integer = 0
+        For j As Integer = iSelect + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsWord("FROM", "UNION", "WHERE") Then Return -1
+            If iDepth = 0 AndAlso lst(j).IsWord("INTO") Then Return j
+        Next
+        Return -1
     End Function
 
     ''' <summary>
@@ -864,6 +905,7 @@ Friend Module TSqlBatch
         End If
 
         If iFirst >= 0 Then RewriteAssignments(lst, iFirst)
+        RewriteDateTextComparisons(lst)
         RewriteApply(lst)
         RewriteForXmlPath(lst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("UPDATE") Then RewriteUpdateFrom(lst, iFirst)
@@ -879,6 +921,9 @@ Friend Module TSqlBatch
                 ' '2024-01-31T10:00:00.000': SQL Server reads it as a date; SQLite compares dates as
                 ' text, so it takes the form GETDATE and the parameters give, with a space.
                 lst(i) = New Token(TokenKind.Text, tok.Text.Replace("T", " "))
+            ElseIf tok.Kind = TokenKind.Word AndAlso tok.Text.StartsWith("#") Then
+                ' #T: a temporary table, which SQLite finds by its name before the database's own.
+                lst(i) = New Token(TokenKind.Name, "[" & tok.Text & "]")
             ElseIf tok.IsWord("@@IDENTITY") Then
                 lst(i) = New Token(TokenKind.Word, "last_insert_rowid()")
             ElseIf tok.IsWord("@@ROWCOUNT") Then
@@ -897,7 +942,11 @@ Friend Module TSqlBatch
                    iNext >= 0 AndAlso lst(iNext).IsSymbol(".") Then
                 Dim iName = NextSignificant(lst, iNext)
                 Dim iParen = If(iName >= 0, NextSignificant(lst, iName), -1)
-                If iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then
+                Dim iBefore = PrevSignificant(lst, i)
+                If iParen >= 0 AndAlso lst(iParen).IsSymbol("(") AndAlso iBefore >= 0 AndAlso lst(iBefore).IsWord("FROM", "JOIN") Then
+                    ' A table function that the database doesn't hold (those it holds are its SELECT by now).
+                    Throw New InvalidOperationException("Invalid object name 'dbo." & TSqlRoutines.PlainName(lst(iName).Text) & "': the database defines no table function of that name.")
+                ElseIf iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then
                     ' dbo.F(args): a scalar function of the database, which the SQLite function TSQL_CALL runs.
                     Dim lstCall As New List(Of Token) From {New Token(TokenKind.Word, "TSQL_CALL"), New Token(TokenKind.Symbol, "("),
                                                             New Token(TokenKind.Text, "'" & TSqlRoutines.PlainName(lst(iName).Text).Replace("'", "''") & "'")}
@@ -1012,6 +1061,17 @@ Friend Module TSqlBatch
                 lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
                 lst.Insert(i, New Token(TokenKind.Word, "(SELECT m.name AS name, m.rowid AS object_id FROM sqlite_master AS m WHERE m.type = 'table' " &
                                                         "AND m.name NOT LIKE 'sqlite!_%' ESCAPE '!' AND m.name <> '" & TSqlRoutines.RoutineTable & "')"))
+            ElseIf tok.IsWord("SYS") AndAlso iNext >= 0 AndAlso lst(iNext).IsSymbol(".") AndAlso
+                   NextSignificant(lst, iNext) >= 0 AndAlso lst(NextSignificant(lst, iNext)).IsWord("OBJECTS") Then
+                lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
+                lst.Insert(i, New Token(TokenKind.Word, SysObjects))
+            ElseIf tok.IsWord("SYSOBJECTS") AndAlso Not bCall Then
+                ' sysobjects: SQL Server's older catalogue of the same objects (id, xtype, category).
+                lst(i) = New Token(TokenKind.Word, "(SELECT o.name AS name, o.object_id AS id, o.type AS xtype, o.type AS type, 0 AS category, o.create_date AS crdate FROM " & SysObjects & " AS o)")
+            ElseIf tok.IsWord("SYSCOMMENTS") AndAlso Not bCall Then
+                ' syscomments: the text of each view, trigger and routine (SQLite's text of a view or trigger).
+                lst(i) = New Token(TokenKind.Word, "(SELECT m.rowid AS id, m.sql AS text FROM sqlite_master AS m WHERE m.type IN ('view', 'trigger') " &
+                                                   "UNION ALL SELECT " & RoutineObjectBase & " + r.rowid, r.[Definition] FROM [" & TSqlRoutines.RoutineTable & "] AS r)")
             ElseIf tok.IsWord("COL_LENGTH") AndAlso bCall Then
                 ' COL_LENGTH('T', 'C'): NULL when T has no column C; SQLite keeps no byte length, so a
                 ' column that exists gives 1.
@@ -1041,6 +1101,76 @@ Friend Module TSqlBatch
         If bCreateTable Then RewriteColumns(lst)
         RewriteConcatenation(lst)
         Return Join(lst, 0, lst.Count - 1)
+    End Function
+
+    ''' <summary>The object_id of the routine in row r of StandIn_Routines: this plus r, apart from SQLite's own objects' row numbers.</summary>
+    Private Const RoutineObjectBase As Integer = 1000000
+
+    ''' <summary>
+    ''' SYS.OBJECTS: each table (U), view (V) and trigger (TR) of SQLite's catalogue (not SQLite's own, nor StandIn_Routines),
+    ''' and each procedure (P) and function (FN, IF, TF) of the database, with its name, object_id and dates.
+    ''' </summary>
+    Private ReadOnly SysObjects As String = "(SELECT m.name AS name, m.rowid AS object_id, CASE m.type WHEN 'table' THEN 'U' WHEN 'view' THEN 'V' ELSE 'TR' END AS type, " &
+                                            "NULL AS create_date, NULL AS modify_date FROM sqlite_master AS m WHERE m.type IN ('table', 'view', 'trigger') " &
+                                            "AND m.name NOT LIKE 'sqlite!_%' ESCAPE '!' AND m.name <> '" & TSqlRoutines.RoutineTable & "' " &
+                                            "UNION ALL SELECT r.[Name], " & RoutineObjectBase & " + r.rowid, r.[Type], r.[Created], r.[Created] FROM [" & TSqlRoutines.RoutineTable & "] AS r)"
+
+    Private ReadOnly _Comparisons As String() = {"<", ">", "<=", ">=", "=", "<>", "!="}
+
+    ''' <summary>
+    ''' column op (... CONVERT(varchar, x, style) ...): SQL Server reads the text as a date where the column is a datetime;
+    ''' the text becomes TSQL_ASDATEOF(column, text), the stand-in's form of a date where the column's value is one.
+    ''' </summary>
+    Private Sub RewriteDateTextComparisons(lst As List(Of Token))
+        For i As Integer = lst.Count - 1 To 0 Step -1
+            If lst(i).Kind <> TokenKind.Symbol OrElse Array.IndexOf(_Comparisons, lst(i).Text) < 0 Then Continue For
+            Dim iLeftEnd = PrevSignificant(lst, i)
+            Dim iLeft = TermStart(lst, iLeftEnd)
+            Dim iRight = NextSignificant(lst, i)
+            Dim iRightEnd = TermEnd(lst, iRight)
+            If iLeft < 0 OrElse iRightEnd < 0 Then Continue For
+            ' An = that sets a column or names an item (SET c = ..., SELECT a = ...) compares nothing.
+            Dim iBefore = PrevSignificant(lst, iLeft)
+            If lst(i).Text = "=" AndAlso (iBefore < 0 OrElse Not (lst(iBefore).IsWord("WHERE", "ON", "AND", "OR", "WHEN", "NOT", "HAVING") OrElse lst(iBefore).IsSymbol("("))) Then Continue For
+            Dim iText As Integer, iTextEnd As Integer, iColumn As Integer, iColumnEnd As Integer
+            If IsDateText(lst, iRight, iRightEnd) AndAlso IsColumnReference(lst, iLeft, iLeftEnd) Then
+                iText = iRight : iTextEnd = iRightEnd : iColumn = iLeft : iColumnEnd = iLeftEnd
+            ElseIf IsDateText(lst, iLeft, iLeftEnd) AndAlso IsColumnReference(lst, iRight, iRightEnd) Then
+                iText = iLeft : iTextEnd = iLeftEnd : iColumn = iRight : iColumnEnd = iRightEnd
+            Else
+                Continue For
+            End If
+            Dim lstColumn = lst.GetRange(iColumn, iColumnEnd - iColumn + 1)
+            lst.Insert(iTextEnd + 1, New Token(TokenKind.Symbol, ")"))
+            lst.Insert(iText, New Token(TokenKind.Symbol, ","))
+            lst.InsertRange(iText, lstColumn)
+            lst.InsertRange(iText, {New Token(TokenKind.Word, "TSQL_ASDATEOF"), New Token(TokenKind.Symbol, "(")})
+        Next
+    End Sub
+
+    ''' <summary>True where tokens iStart..iEnd hold CONVERT(a text type, x, a style number): a date written as text.</summary>
+    Private Function IsDateText(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        For j As Integer = iStart To iEnd
+            If Not lst(j).IsWord("CONVERT") Then Continue For
+            Dim iOpen = NextSignificant(lst, j)
+            If iOpen < 0 OrElse Not lst(iOpen).IsSymbol("(") Then Continue For
+            Dim lstArgs = SplitTopLevel(lst, iOpen + 1, MatchingParen(lst, iOpen) - 1)
+            If lstArgs.Count = 3 AndAlso lstArgs(0)(NextSignificant(lstArgs(0), -1)).IsWord(_TextTypes) AndAlso
+               lstArgs(2)(NextSignificant(lstArgs(2), -1)).Kind = TokenKind.Number Then Return True
+        Next
+        Return False
+    End Function
+
+    ''' <summary>True where tokens iStart..iEnd name a column ([T.]col), not a variable or a literal.</summary>
+    Private Function IsColumnReference(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        If lst(iStart).Text.StartsWith("@") Then Return False
+        For j As Integer = iStart To iEnd
+            If lst(j).Kind = TokenKind.Space OrElse lst(j).IsSymbol(".") OrElse lst(j).Kind = TokenKind.Name Then Continue For
+            If lst(j).Kind <> TokenKind.Word OrElse lst(j).IsWord(_NotTerms) Then Return False
+            Dim iNext = NextSignificant(lst, j)
+            If iNext >= 0 AndAlso iNext <= iEnd AndAlso lst(iNext).IsSymbol("(") Then Return False
+        Next
+        Return True
     End Function
 
     ''' <summary>The first item of the SELECT list that starts at iSelect, after DISTINCT and TOP n.</summary>
@@ -1547,6 +1677,18 @@ Friend Module TSqlBatch
         If iTop < 0 OrElse Not lst(iTop).IsWord("TOP") Then Return 0
         Dim iCount = NextSignificant(lst, iTop)
         Dim iCountEnd As Integer = If(lst(iCount).IsSymbol("("), MatchingParen(lst, iCount), iCount)
+        Dim iPercent = NextSignificant(lst, iCountEnd)
+        If iPercent >= 0 AndAlso lst(iPercent).IsWord("PERCENT") Then
+            ' TOP 100 PERCENT: every row, as with no TOP.
+            Dim dPercent As Double
+            If Not Double.TryParse(Join(lst, iCount, iCountEnd).Trim("("c, ")"c, " "c), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dPercent) OrElse dPercent < 100 Then
+                Throw New NotSupportedException("The stand-in takes TOP n PERCENT only for 100 percent: " & Join(lst, iTop, iPercent))
+            End If
+            For j As Integer = iTop To iPercent
+                lst(j) = New Token(TokenKind.Space, " ")
+            Next
+            Return 0
+        End If
         Dim sLimit As String = " LIMIT " & Join(lst, iCount, iCountEnd) & " "
 
         ' The SELECT ends at the ")" that closes its parentheses, or at the statement's end.

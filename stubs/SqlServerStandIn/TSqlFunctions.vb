@@ -1,5 +1,5 @@
 ' Stands in for SQL Server's built-in functions that SQLite lacks (GETDATE, SYSDATETIMEOFFSET, DATEADD,
-' DATEDIFF, DATEPART, YEAR, MONTH, DAY, LEN, CONVERT, RIGHT, STUFF, DATALENGTH, SERVERPROPERTY, STRING_AGG, REGEXP for LIKE
+' DATEDIFF, DATEPART, YEAR, MONTH, DAY, LEN, CONVERT, RIGHT, STUFF, DATALENGTH, SERVERPROPERTY, OBJECTPROPERTY, STRING_AGG, REGEXP for LIKE
 ' with [ ] classes, RAISERROR), added to SQLite as functions of the same name, and for what the stand-in's
 ' rewriting calls: the database's functions (TSQL_CALL, TSQL_TABLE), variables set row by row (TSQL_SETVAR,
 ' TSQL_GETVAR) and + where the batch doesn't show text or numbers (TSQL_ADD). Dates travel as ISO text, as
@@ -160,6 +160,8 @@ Public Class TSqlConvert
                 Return ToDate(oValue, iStyle).ToString(DateFormat, CultureInfo.InvariantCulture)
             Case "date"
                 Return ToDate(oValue, iStyle).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+            Case "time"
+                Return ToDate(oValue, iStyle).ToString("HH:mm:ss.fffffff", CultureInfo.InvariantCulture)
             Case "datetimeoffset"
                 Dim dto As DateTimeOffset = DateTimeOffset.Parse(Convert.ToString(oValue, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture)
                 Return dto.ToString("yyyy-MM-dd HH:mm:ss.fff zzz", CultureInfo.InvariantCulture)
@@ -171,6 +173,7 @@ Public Class TSqlConvert
     Private Shared Function DateStyleFormat(iStyle As Integer) As String
         Select Case iStyle
             Case 101 : Return "MM/dd/yyyy"
+            Case 102 : Return "yyyy.MM.dd"
             Case 103 : Return "dd/MM/yyyy"
             Case 104 : Return "dd.MM.yyyy"
             Case 105 : Return "dd-MM-yyyy"
@@ -258,6 +261,37 @@ Public Class TSqlRaisError
             Return New Exception(sb.ToString())
         End If
         Return DBNull.Value
+    End Function
+End Class
+
+''' <summary>
+''' TSQL_ASDATEOF(column, text): SQL Server compares a datetime column with text as dates, reading the text as a
+''' date; so where the column's value is a date (ISO text, as the stand-in keeps dates), the text in the form of
+''' one; else the text as it is.
+''' </summary>
+<SqliteFunction(Name:="TSQL_ASDATEOF", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlAsDateOf
+    Inherits SqliteFunction
+    Private Shared ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^\d{4}-\d{2}-\d{2}( \d{2}:\d{2}(:\d{2}(\.\d+)?)?)?$")
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(1)) OrElse Not TypeOf args(0) Is String OrElse Not _rgxIsoDate.IsMatch(CStr(args(0))) Then Return args(1)
+        Try
+            Return ToDate(args(1)).ToString(DateFormat, CultureInfo.InvariantCulture)
+        Catch ex As FormatException
+            Return args(1)
+        End Try
+    End Function
+End Class
+
+''' <summary>OBJECTPROPERTY(id, 'IsMSShipped'): 0, for no object of the database came with SQL Server.</summary>
+<SqliteFunction(Name:="OBJECTPROPERTY", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlObjectProperty
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(0)) Then Return DBNull.Value
+        If String.Equals(Convert.ToString(args(1)), "IsMSShipped", StringComparison.OrdinalIgnoreCase) Then Return 0L
+        Return New NotSupportedException("The stand-in's OBJECTPROPERTY knows IsMSShipped only, not " & Convert.ToString(args(1)) & ".")
     End Function
 End Class
 

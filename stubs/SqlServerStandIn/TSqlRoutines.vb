@@ -42,6 +42,8 @@ End Class
 Friend Module TSqlRoutines
 
     Public Const RoutineTable As String = "StandIn_Routines"
+    ''' <summary>The table of the routines: each one's name, sys.objects type (P, FN, IF, TF), CREATE text and when it was made.</summary>
+    Public Const RoutineTableDefinition As String = "CREATE TABLE IF NOT EXISTS [" & RoutineTable & "] ([Name] TEXT PRIMARY KEY COLLATE NOCASE, [Type] TEXT, [Definition] TEXT, [Created] DATETIME)"
 
     Private ReadOnly _dicRead As New Dictionary(Of String, TSqlRoutine)
 
@@ -72,12 +74,20 @@ Friend Module TSqlRoutines
             i = NextSignificant(lst, i)
         End While
         If i < 0 OrElse Not lst(i).IsWord("FUNCTION", "PROC", "PROCEDURE") Then Return Nothing
+        Dim iKind As Integer = i
         i = NextSignificant(lst, i)
         Dim sName As String = ReadName(lst, i)
         Dim sText As String = TSqlBatch.Join(lst, iStart, lst.Count - 1)
+        ' A function RETURNS TABLE (inline), RETURNS @t TABLE (multi-statement) or a value.
+        Dim sType As String = "P"
+        Dim iReturns = lst.FindIndex(i, Function(t) t.IsWord("RETURNS"))
+        If lst(iKind).IsWord("FUNCTION") AndAlso iReturns >= 0 Then
+            Dim iType = NextSignificant(lst, iReturns)
+            sType = If(lst(iType).IsWord("TABLE"), "IF", If(lst(iType).Text.StartsWith("@"), "TF", "FN"))
+        End If
         Return New List(Of TSqlStatement) From {
-            New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = "CREATE TABLE IF NOT EXISTS [" & RoutineTable & "] ([Name] TEXT PRIMARY KEY COLLATE NOCASE, [Definition] TEXT)"},
-            New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = "INSERT OR REPLACE INTO [" & RoutineTable & "] ([Name], [Definition]) VALUES ('" & sName.Replace("'", "''") & "', '" & sText.Replace("'", "''") & "')"}}
+            New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = RoutineTableDefinition},
+            New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = "INSERT OR REPLACE INTO [" & RoutineTable & "] ([Name], [Type], [Definition], [Created]) VALUES ('" & sName.Replace("'", "''") & "', '" & sType & "', '" & sText.Replace("'", "''") & "', GETDATE())"}}
     End Function
 
     ''' <summary>DROP FUNCTION / PROCEDURE [IF EXISTS] name: the statement that removes its row.</summary>

@@ -32,4 +32,154 @@ Public Class StandInConstructTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>Two sales orders of one customer.</summary>
+    Private Shared Sub SeedOrders(ByVal typConnection As clsConnectionVars)
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D1', 'Acme')"))
+        Dim lDebtorID As Long = dbc.Identity
+        For Each sOrderNo In {"SO0001", "SO0002"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [CustomerID]) VALUES (@OrderNo, @CustomerID)", New Hashtable From {{"@OrderNo", sOrderNo}, {"@CustomerID", lDebtorID}}))
+        Next
+    End Sub
+
+    ''' <summary>A report (with its builder and task schedule) over the sales orders' view listing their numbers.</summary>
+    Private Shared Function SeedOrderReport(ByVal typConnection As clsConnectionVars, ByVal sName As String) As cls_DWZ_Report
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = sName, .Description = "Sales orders"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "_ivSales", .ViewAlias = "S", .ViewOrder = 1, .JoinType = cls_DWZ_Builder_View.eJoinType.None})
+        typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "OrderNo", .FieldAlias = "Order", .FieldOrder = 1, .IncludeInSearch = DBConnector.YesNoType.Yes})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = sName, .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}
+        Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
+        Return typReport
+    End Function
+
+    <Fact>
+    Public Sub ReportIsExportedWithAllItsRows()
+        ' The builder wraps its query as SELECT TOP 100 PERCENT * FROM (...) AS dt: every row.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrders(typConnection)
+        Dim typReport As cls_DWZ_Report = SeedOrderReport(typConnection, "Orders")
+        Dim stmExport As New IO.MemoryStream
+        Dim sAttachmentName As String = ""
+        Dim sContentType As String = ""
+
+        Assert.True(New clsDWZ_Common(typConnection).BuildExportDocument(clsDWZ_Report.GetDWZReport(typReport.ID, typConnection), eEmailAttachFileType.CSV, stmExport, sAttachmentName, sContentType))
+
+        Dim sText As String = Text.Encoding.UTF8.GetString(stmExport.ToArray())
+        Assert.Equal({"Order", "SO0001", "SO0002"}, sText.TrimStart(ChrW(&HFEFF)).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.Equal("Orders.csv", sAttachmentName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ScheduledReportRunsOnceInItsSlot()
+        ' The schedule's query: today in style 102 and the slot's time (style 108) as the slot's time, the slot's
+        ' time as CONVERT(time, ..., 108) against the time now, and DateLastRun against the slot's text as dates.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        SeedOrders(typConnection)
+        Dim typDue As cls_DWZ_Report = SeedOrderReport(typConnection, "Due")
+        Dim typRanToday As cls_DWZ_Report = SeedOrderReport(typConnection, "Ran today")
+        For Each typReport In {typDue, typRanToday}
+            typReport._TaskSchedule.TaskType = eTaskType.DataWizardReport
+            Assert.True(clsTaskSchedule.SaveTaskSchedule(typReport._TaskSchedule, typConnection, False))
+        Next
+        Dim sSlot As String = "INSERT INTO [TaskScheduleDayTime] ([TaskScheduleID], [SchedDay], [DayOfWeek], [TimeFrom]) SELECT [ID], 0, @DayOfWeek, @TimeFrom FROM [TaskSchedule] WHERE [ReferenceID] = @ReportID"
+        ' Due now, never run; and one that ran today after its midnight slot.
+        Assert.True(dbc.ExecSQL(sSlot, New Hashtable From {{"@DayOfWeek", CInt(Now.DayOfWeek)}, {"@TimeFrom", Now.ToString("HH:mm")}, {"@ReportID", typDue.ID}}))
+        Assert.True(dbc.ExecSQL(sSlot, New Hashtable From {{"@DayOfWeek", CInt(Now.DayOfWeek)}, {"@TimeFrom", "00:00"}, {"@ReportID", typRanToday.ID}}))
+        Assert.True(dbc.ExecSQL("UPDATE [TaskSchedule] SET [Enabled] = 1, [DateLastRun] = CASE WHEN [ReferenceID] = @ReportID THEN @RanAt END", New Hashtable From {{"@ReportID", typRanToday.ID}, {"@RanAt", Today.AddSeconds(30)}}))
+
+        Using clsSchedule As New cls_DWZ_Schedule(typConnection)
+            clsSchedule.ProcessDWZSchedule()
+        End Using
+
+        Dim sRuns As String = "SELECT CASE WHEN [DateLastRunCompleted] IS NULL THEN 0 ELSE 1 END, CASE WHEN [DateLastRunSkipped] IS NULL THEN 0 ELSE 1 END FROM [TaskSchedule] WHERE [ReferenceID] = @ReportID"
+        Assert.Equal("1|0", String.Join("|", dbc.GetDataTable(sRuns, New Hashtable From {{"@ReportID", typDue.ID}}).Rows(0).ItemArray))
+        Assert.Equal("0|0", String.Join("|", dbc.GetDataTable(sRuns, New Hashtable From {{"@ReportID", typRanToday.ID}}).Rows(0).ItemArray))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReportViewIsMadeInTheDatabaseAndRemadeWhenChanged()
+        ' InsertDWZ_View looks the view up in sys.objects, then CREATE VIEW; UpdateDWZ_View sends ALTER VIEW.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [CustomerID]) VALUES ('SO0001', 4)"))
+        Dim typView As New cls_DWZ_View With {.Name = "Orders", .Description = "Orders", .Notes = "Order numbers", .SQL_Statement = "SELECT [OrderNo] FROM [SalesOrder]"}
+
+        Assert.True(clsDWZ_View.InsertDWZ_View(typView, typConnection))
+        Assert.Equal("SO0001", String.Join("|", dbc.GetDataTable("SELECT * FROM [_ivOrders]").Rows(0).ItemArray))
+        typView.SQL_Statement = "SELECT [OrderNo], [CustomerID] FROM [SalesOrder]"
+        Assert.True(clsDWZ_View.UpdateDWZ_View(typView, typConnection))
+
+        Assert.Equal("SO0001|4", String.Join("|", dbc.GetDataTable("SELECT * FROM [_ivOrders]").Rows(0).ItemArray))
+        Assert.True(clsDWZ_View.ViewExists_InDB("_ivOrders", typConnection))
+        Assert.False(clsDWZ_View.ViewExists_InDB("_ivNone", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseRoutinesAreListedWithTheirKindAndText()
+        ' sys.objects joined to sysobjects and syscomments, with OBJECTPROPERTY(so.id, N'IsMSShipped') = 0.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Dim dtbAll As DataTable = clsSQL_Triggers.GetListOfUserDefinedFunctions(typConnection).Tables(0)
+        Dim dtbProcedures As DataTable = clsSQL_Triggers.GetListOfUserDefinedFunctions(typConnection, "P").Tables(0)
+
+        Dim drwLog As DataRow = dtbAll.Select("Name = 'LogCriticalError'").Single()
+        Assert.Equal("Stored Procedure", drwLog("TypeDesc"))
+        Assert.Contains("LogCriticalError", CStr(drwLog("SQLText")))
+        Assert.Equal("User Defined Function", dtbAll.Select("Name = 'ConvertFromUTCDate'").Single()("TypeDesc"))
+        Assert.All(dtbProcedures.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("P", r("Type")))
+        Assert.Contains(dtbProcedures.Rows.Cast(Of DataRow), Function(r) CStr(r("Name")) = "LogCriticalError")
+        ' An inactive trigger is only dropped where it is there (IF EXISTS (SELECT * FROM sys.objects ...)).
+        Assert.True(clsSQL_Triggers.CreateFunctionInDB(typConnection, New cls_SQL_Triggers With {.Name = "trgNone", .Active = 0}))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TemporaryTableTakesAGroupedSelectAndFeedsTheSnapshotLines()
+        ' In clsStockSnapshot's form (its rollbacks, clsStockSnapshot.vb:1173-1267, are reached only through a job that stops
+        ' before them): SELECT ... INTO #T, INSERT ... FROM #T, UPDATE ... JOIN #T, DROP TABLE #T, twice in one connection.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim sMove As String = "INSERT INTO [WMS_StockTransaction] ([DocumentDate], [PrincipalID], [WarehouseID], [BinLocationID], [ProductID], [Qty]) VALUES (@At, 5, 3, 7, @ProductID, @Qty)"
+        For Each aoMove In {New Object() {11, 4}, New Object() {11, 2}, New Object() {12, 3}}
+            Assert.True(dbc.ExecSQL(sMove, New Hashtable From {{"@At", #3/10/2026#}, {"@ProductID", aoMove(0)}, {"@Qty", aoMove(1)}}))
+        Next
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_StockSnapshotDetail] ([StockSnapshotID], [BinLocationID], [ProductID], [SOHQty], [PrincipalID]) VALUES (9, 7, 11, 10, 5)"))
+        Dim sRollback As String = " SELECT SUM(WMS_StockTransaction.Qty * -1) AS Qty, WMS_StockTransaction.BinLocationID, WMS_StockTransaction.ProductID, WMS_StockTransaction.UseByDate, WMS_StockTransaction.PrincipalID" &
+                                  " INTO #ReceiptTransaction FROM WMS_StockTransaction WHERE WMS_StockTransaction.DocumentDate > @Date AND WMS_StockTransaction.PrincipalID = 5" &
+                                  " GROUP BY WMS_StockTransaction.BinLocationID, WMS_StockTransaction.ProductID, WMS_StockTransaction.UseByDate, WMS_StockTransaction.PrincipalID" &
+                                  " INSERT INTO WMS_StockSnapshotDetail (StockSnapshotID, BinLocationID, ProductID, SOHQty, PrincipalID)" &
+                                  " SELECT 9, ReceiptTransaction.BinLocationID, ReceiptTransaction.ProductID, 0, ReceiptTransaction.PrincipalID FROM #ReceiptTransaction As ReceiptTransaction" &
+                                  " LEFT JOIN WMS_StockSnapshotDetail ON ReceiptTransaction.BinLocationID = WMS_StockSnapshotDetail.BinLocationID AND ReceiptTransaction.ProductID = WMS_StockSnapshotDetail.ProductID" &
+                                  " AND ISNULL(ReceiptTransaction.UseByDate, '1900-01-01') = ISNULL(WMS_StockSnapshotDetail.UseByDate, '1900-01-01') AND WMS_StockSnapshotDetail.StockSnapshotID = 9" &
+                                  " WHERE WMS_StockSnapshotDetail.ID IS NULL" &
+                                  " UPDATE WMS_StockSnapshotDetail SET SOHQty = SOHQty + StockTransaction.Qty FROM WMS_StockSnapshotDetail" &
+                                  " INNER JOIN #ReceiptTransaction AS StockTransaction ON StockTransaction.BinLocationID = WMS_StockSnapshotDetail.BinLocationID AND StockTransaction.ProductID = WMS_StockSnapshotDetail.ProductID" &
+                                  " WHERE StockSnapshotID = 9" &
+                                  " DROP TABLE #ReceiptTransaction "
+        Dim sLines As String = "SELECT [ProductID], CAST([SOHQty] AS INT) FROM [WMS_StockSnapshotDetail] WHERE [StockSnapshotID] = 9 ORDER BY [ProductID]"
+
+        Assert.True(dbc.ExecTransaction(sRollback, New Hashtable From {{"@Date", #3/1/2026#}}))
+        Assert.Equal("11|4;12|-3", String.Join(";", dbc.GetDataTable(sLines).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
+        ' The table went with DROP TABLE: the next pass makes it again.
+        Assert.True(dbc.ExecTransaction(sRollback, New Hashtable From {{"@Date", #3/20/2026#}}))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TollBreakupNamesTheTableFunctionTheDatabaseLacks()
+        ' SELECT * FROM dbo.GetTollBreakup(...): db/schema.sql defines no such function yet; the error names it.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long = SeedProduct(typConnection, "BLEND")
+
+        Dim dtvBreakUp As DataView = clsProduct.GetProductTollBreakUp(lProductID, 0, #3/1/2026#, 1, typConnection)
+
+        Assert.Equal(0, dtvBreakUp.Count)
+        Assert.Contains("Invalid object name 'dbo.GetTollBreakup'", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
