@@ -5,7 +5,7 @@
 ' list, + joining text, UPDATE ... SET [T.]c ... FROM and DELETE a FROM that name the target in the FROM (by the table or an alias),
 ' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
 ' CROSS / OUTER APPLY, FOR XML PATH(''), STRING_AGG ... WITHIN GROUP, WHILE and cursors, variables set inside a statement, the database's functions and EXEC of its
-' procedures (TSqlRoutines), TOP 100 PERCENT, #temporary tables and SELECT ... INTO, SYS.OBJECTS, sysobjects and syscomments, ALTER VIEW,
+' procedures (TSqlRoutines), BEGIN TRANSACTION ... COMMIT, TOP 100 PERCENT, #temporary tables and SELECT ... INTO, SYS.OBJECTS, sysobjects and syscomments, ALTER VIEW,
 ' a select item T.col named col for ORDER BY, text written from a date compared with a column as a date). SQLite runs the result; the
 ' types SQL Server gives a SELECT's expressions (CAST, CONVERT, functions, ISNULL) go with the statement (ColumnTypes).
 
@@ -89,7 +89,8 @@ End Class
 Friend Module TSqlBatch
 
     Private ReadOnly _StatementWords As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "EXEC", "EXECUTE",
-                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH", "RETURN", "RAISERROR", "WHILE", "FETCH"}
+                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH", "RETURN", "RAISERROR", "WHILE", "FETCH",
+                                                    "BEGIN", "COMMIT", "ROLLBACK"}
     ''' <summary>Words that start a cursor's statement where a cursor's name follows them.</summary>
     Private ReadOnly _CursorWords As String() = {"OPEN", "CLOSE", "DEALLOCATE"}
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
@@ -98,6 +99,8 @@ Friend Module TSqlBatch
     ''' <summary>SQL Server's own @@ functions; any other @@name is a variable of the batch.</summary>
     Private ReadOnly _SystemVariables As String() = {"IDENTITY", "ROWCOUNT", "ERROR", "TRANCOUNT", "VERSION", "SERVERNAME", "SPID",
                                                      "DATEFIRST", "LANGUAGE", "LANGID", "NESTLEVEL", "PROCID", "DBTS"}
+    ''' <summary>The savepoint that a batch's own BEGIN TRANSACTION opens.</summary>
+    Private Const BatchTransaction As String = "tsql_transaction"
     ''' <summary>@@FETCH_STATUS: a variable of the batch (as @@X of the batch's own), which each FETCH sets.</summary>
     Friend Const FetchStatus As String = "@__FETCH_STATUS"
 
@@ -522,6 +525,20 @@ Friend Module TSqlBatch
                 For Each lstPart In SplitTopLevel(lstTokens, iInto + 1, lstTokens.Count - 1)
                     st.Variables.Add(New KeyValuePair(Of String, String)(lstPart(NextSignificant(lstPart, -1)).Text, Nothing))
                 Next
+            End If
+            Return st
+        End If
+
+        If tokFirst.IsWord("BEGIN", "COMMIT", "ROLLBACK") AndAlso (Not tokFirst.IsWord("BEGIN") OrElse lstTokens(NextSignificant(lstTokens, iFirst)).IsWord("TRAN", "TRANSACTION")) Then
+            ' BEGIN TRAN[SACTION] ... COMMIT / ROLLBACK in the batch: a savepoint of SQLite's, inside any transaction the connection holds.
+            If tokFirst.IsWord("ROLLBACK") Then
+                st.Kind = StatementKind.IfElse
+                st.Sql = "SELECT 1"
+                st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = "ROLLBACK TO " & BatchTransaction})
+                st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = "RELEASE " & BatchTransaction})
+            Else
+                st.Kind = StatementKind.Sql
+                st.Sql = If(tokFirst.IsWord("BEGIN"), "SAVEPOINT ", "RELEASE ") & BatchTransaction
             End If
             Return st
         End If

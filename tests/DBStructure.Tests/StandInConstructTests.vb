@@ -182,4 +182,20 @@ Public Class StandInConstructTests
         Assert.Contains("Invalid object name 'dbo.GetTollBreakup'", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ReportQueryRunsInsideItsOwnTransactionOfTheBatch()
+        ' In clsICSForms.BuildReportFilterQuery's form (clsICSForms.vb:1863-1864; its print needs a form's stored layout):
+        ' SET TRANSACTION ISOLATION LEVEL ... BEGIN TRANSACTION query COMMIT TRANSACTION; and a batch's ROLLBACK undoes its own work.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddParam(typConnection, "GRADE", "A", 1)
+
+        Dim dtbReport As DataTable = dbc.GetDataTable("SET TRANSACTION ISOLATION LEVEL READ UNCOMMITTED" & vbCrLf & "BEGIN TRANSACTION SELECT [Code] FROM [Param] WHERE [Param] = @Param COMMIT TRANSACTION ", New Hashtable From {{"@Param", "GRADE"}})
+        Assert.True(dbc.ExecSQL("BEGIN TRAN INSERT INTO [Param] ([Param], [Code]) VALUES (@Param, 'B') ROLLBACK TRAN", New Hashtable From {{"@Param", "GRADE"}}))
+
+        Assert.Equal("A", String.Join(";", dtbReport.Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Assert.Equal(1L, CLng(dbc.GetDataTable("SELECT COUNT(*) FROM [Param] WHERE [Param] = 'GRADE'").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
