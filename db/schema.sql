@@ -5407,9 +5407,7 @@ CREATE TABLE [RMS_Transfers] (
     [Descendants] INT NOT NULL DEFAULT 0,
     [ParentTfrID] INT NOT NULL DEFAULT 0,
     [EmployeeID] INT NOT NULL DEFAULT 0,
-    [Details] NVARCHAR(255) NULL,
-    [CurStatusID] INT NOT NULL DEFAULT 0,
-    [PrevStatusID] INT NOT NULL DEFAULT 0
+    [Details] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [RMS_PickPutaway] (
@@ -5580,8 +5578,7 @@ CREATE TABLE [StockRegrade] (
     [ReasonID] INT NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL,
     [EnteredByID] INT NOT NULL DEFAULT 0,
-    [DateEntered] DATETIME NULL,
-    [OnlyOwnStock] INT NOT NULL DEFAULT 0
+    [DateEntered] DATETIME NULL
 )
 GO
 CREATE TABLE [StockRegradeLine] (
@@ -6070,6 +6067,282 @@ CREATE TABLE [WMS_ConsolChargeSummary] (
 )
 GO
 -- (issue 14 writes here)
+-- Product functions other areas call: a product's cost on a date (its latest ProductCost row on or
+-- before the date), a quantity in a product unit (UNIT_OF_MEASURE row) converted to stock on hand
+-- units, and a product's shelf life in days (ShelfLifeInterval of the INTERVAL row ShelfLifeIntervalID,
+-- whose NumField1 is 1 day, 2 week, 3 month, 4 year).
+CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
+                   WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
+                   ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
+END
+GO
+CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Qty DECIMAL(18,6))
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN @Qty * (SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
+                   WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
+                   ORDER BY [ID])
+END
+GO
+CREATE FUNCTION dbo.GetProductShelfLifeDays (@ProductID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN ISNULL((SELECT CASE P_Interval.[NumField1]
+                              WHEN 1 THEN [Product].[ShelfLifeInterval]
+                              WHEN 2 THEN 7 * [Product].[ShelfLifeInterval]
+                              WHEN 3 THEN DATEDIFF(dd, GETDATE(), DATEADD(mm, [Product].[ShelfLifeInterval], GETDATE()))
+                              WHEN 4 THEN DATEDIFF(dd, GETDATE(), DATEADD(yy, [Product].[ShelfLifeInterval], GETDATE()))
+                              ELSE 0 END
+                   FROM [Product]
+                   LEFT JOIN [Param] AS P_Interval ON P_Interval.[ID] = [Product].[ShelfLifeIntervalID]
+                   WHERE [Product].[ID] = @ProductID), 0)
+END
+GO
+-- Records storage: a record's descendants (RecordID, their ParentID and depth below the record, 1 for its
+-- children), its level (1 for a record without parent), the deepest level below it, the deepest level
+-- reached under it, and the level its deepest descendant would reach if it were placed under a new parent.
+CREATE FUNCTION dbo.RMS_GetDescendants (@RecordID INT, @Level INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH Descendants ([RecordID], [ParentID], [RecordLevel]) AS (
+        SELECT [ID], [ParentID], @Level + 1 FROM [RMS_Records] WHERE [ParentID] = @RecordID AND [ID] <> @RecordID
+        UNION ALL
+        SELECT [RMS_Records].[ID], [RMS_Records].[ParentID], Descendants.[RecordLevel] + 1
+        FROM [RMS_Records] INNER JOIN Descendants ON [RMS_Records].[ParentID] = Descendants.[RecordID]
+    )
+    SELECT [RecordID], [ParentID], [RecordLevel] FROM Descendants
+GO
+CREATE FUNCTION dbo.RMS_GetLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @RecordLevel INT
+    SELECT @RecordLevel = COUNT(*) + 1 FROM [RMS_Records] AS Ancestor
+    CROSS APPLY dbo.RMS_GetDescendants(Ancestor.[ID], 0) AS Descendant
+    WHERE Descendant.[RecordID] = @RecordID
+    RETURN @RecordLevel
+END
+GO
+CREATE FUNCTION dbo.RMS_GetMaxDescLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN ISNULL((SELECT MAX([RecordLevel]) FROM dbo.RMS_GetDescendants(@RecordID, 0)), 0)
+END
+GO
+CREATE FUNCTION dbo.RMS_GetMaxLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN dbo.RMS_GetLevel(@RecordID) + dbo.RMS_GetMaxDescLevel(@RecordID)
+END
+GO
+CREATE FUNCTION dbo.RMS_CheckNewLevel (@ParentID INT, @RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN dbo.RMS_GetLevel(@ParentID) + 1 + dbo.RMS_GetMaxDescLevel(@RecordID)
+END
+GO
+-- Stocktakes: the stock a stocktake counts (one row a batch bin of the warehouse that passes the stocktake's
+-- selection), with ConflictFlag 1 where another stocktake holds the stock (ConflictStocktakeID) and 2 where
+-- some of it is reserved; the products that open documents need until a date; a stock transaction applied
+-- to the bin, batch and warehouse stock it names; and each stocktake line's count set to the sum of its counts.
+CREATE FUNCTION dbo.GetStocktakeStock (@WarehouseID INT, @PrincipalID INT, @ProductID INT, @ProductGroupID INT,
+    @ReportGroupID INT, @CustomerID INT, @OnlyOwnStock INT, @BinLocationID_From INT, @BinLocationID_To INT,
+    @AreaID INT, @DoNotCountWIP INT, @AisleFrom INT, @AisleTo INT, @FinishedStock INT, @ZeroStockFlag INT,
+    @ZeroStockSinceDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT BB.[ID] AS [WHBatchBinID], BB.[SOHQty], BB.[Serial_Batch],
+           CASE WHEN BB.[InStockTake] = 1 THEN 1 WHEN BB.[ReservedQty] <> 0 THEN 2 ELSE 0 END AS [ConflictFlag],
+           CASE WHEN BB.[InStockTake] = 1 THEN ISNULL((SELECT MAX(SL.[StocktakeID]) FROM [StocktakeLine] AS SL WHERE SL.[WHBatchBinID] = BB.[ID]), 0) ELSE 0 END AS [ConflictStocktakeID],
+           BB.[ReservedQty], BB.[PrincipalID], BB.[ProductID], BB.[BinLocationID], BB.[WarehouseID], BB.[GradeID],
+           BB.[UseByDate], BB.[MfgDate], 0 AS [JobID], 0 AS [BatchCardID], 0 AS [WIPStock], 0 AS [PackageID],
+           BB.[SOHQty] AS [LooseStockQty], 0 AS [WIPQty]
+    FROM [WMS_ProdWHBatchBin] AS BB
+    INNER JOIN [Product] ON [Product].[ID] = BB.[ProductID]
+    INNER JOIN [WMS_BinLocation] AS Bin ON Bin.[ID] = BB.[BinLocationID]
+    LEFT JOIN [WMS_BinLocation] AS BinFrom ON BinFrom.[ID] = @BinLocationID_From
+    LEFT JOIN [WMS_BinLocation] AS BinTo ON BinTo.[ID] = @BinLocationID_To
+    WHERE BB.[WarehouseID] = @WarehouseID
+      AND (BB.[SOHQty] <> 0 OR (@ZeroStockFlag = 1 AND BB.[LastMovement] >= @ZeroStockSinceDate))
+      AND (@PrincipalID = 0 OR BB.[PrincipalID] = @PrincipalID)
+      AND (@ProductID = 0 OR BB.[ProductID] = @ProductID)
+      AND (@ProductGroupID = 0 OR [Product].[ProductGroupID] = @ProductGroupID)
+      AND (@ReportGroupID = 0 OR EXISTS (SELECT [ID] FROM [ProdReportGroup] WHERE [ProdReportGroup].[ProductID] = BB.[ProductID] AND [ProdReportGroup].[GroupID] = @ReportGroupID))
+      AND (@CustomerID = 0 OR [Product].[CustomerID] = @CustomerID)
+      AND (@OnlyOwnStock = 0 OR [Product].[CustomerID] = 0)
+      AND (@BinLocationID_From = 0 OR Bin.[Code] >= BinFrom.[Code])
+      AND (@BinLocationID_To = 0 OR Bin.[Code] <= BinTo.[Code])
+      AND (@AreaID = 0 OR Bin.[WHAreaID] = @AreaID)
+      AND (@AisleFrom = 0 OR Bin.[Aisle] >= @AisleFrom)
+      AND (@AisleTo = 0 OR Bin.[Aisle] <= @AisleTo)
+      AND (@FinishedStock <> 1 OR [Product].[MakeItem] = 0)
+)
+GO
+CREATE FUNCTION dbo.GetProductsNeededUntilDate (@WarehouseID INT, @UntilDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT COL.[ProductID] FROM [CustomerOrderLine] AS COL
+    INNER JOIN [CustomerOrder] AS CO ON CO.[ID] = COL.[CustomerOrderID]
+    WHERE CO.[WarehouseID] = @WarehouseID AND CO.[DespatchDate] <= @UntilDate AND COL.[QtyShipped] < COL.[QtyOrdered]
+    UNION
+    SELECT SOL.[ProductID] FROM [SalesOrderLine] AS SOL
+    INNER JOIN [SalesOrder] AS SO ON SO.[ID] = SOL.[SalesOrderID]
+    WHERE SO.[WarehouseID] = @WarehouseID AND SO.[DespatchDate] <= @UntilDate AND SOL.[QtyShipped] < SOL.[QtyOrdered]
+)
+GO
+CREATE PROCEDURE dbo.ApplyStockTransaction @TransactionID INT
+AS
+BEGIN
+    INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [GradeID], [UseByDate], [MfgDate], [BinLocationID], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], ISNULL(T.[Serial_Batch], ''), T.[GradeID], T.[UseByDate], T.[MfgDate], T.[BinLocationID], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT BB.[ID] FROM [WMS_ProdWHBatchBin] AS BB
+                      WHERE BB.[PrincipalID] = T.[PrincipalID] AND BB.[ProductID] = T.[ProductID] AND BB.[WarehouseID] = T.[WarehouseID]
+                        AND BB.[BinLocationID] = T.[BinLocationID] AND BB.[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND BB.[GradeID] = T.[GradeID]
+                        AND (BB.[UseByDate] = T.[UseByDate] OR (BB.[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+                        AND (BB.[MfgDate] = T.[MfgDate] OR (BB.[MfgDate] IS NULL AND T.[MfgDate] IS NULL)))
+    UPDATE [WMS_ProdWHBatchBin] SET [SOHQty] = [WMS_ProdWHBatchBin].[SOHQty] + T.[Qty], [LastMovement] = T.[TransactionDate]
+    FROM [WMS_ProdWHBatchBin]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWHBatchBin].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWHBatchBin].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWHBatchBin].[WarehouseID] = T.[WarehouseID] AND [WMS_ProdWHBatchBin].[BinLocationID] = T.[BinLocationID]
+        AND [WMS_ProdWHBatchBin].[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND [WMS_ProdWHBatchBin].[GradeID] = T.[GradeID]
+        AND ([WMS_ProdWHBatchBin].[UseByDate] = T.[UseByDate] OR ([WMS_ProdWHBatchBin].[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+        AND ([WMS_ProdWHBatchBin].[MfgDate] = T.[MfgDate] OR ([WMS_ProdWHBatchBin].[MfgDate] IS NULL AND T.[MfgDate] IS NULL))
+    WHERE T.[ID] = @TransactionID
+    INSERT INTO [WMS_ProdWHBatch] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [GradeID], [UseByDate], [MfgDate], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], ISNULL(T.[Serial_Batch], ''), T.[GradeID], T.[UseByDate], T.[MfgDate], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT B.[ID] FROM [WMS_ProdWHBatch] AS B
+                      WHERE B.[PrincipalID] = T.[PrincipalID] AND B.[ProductID] = T.[ProductID] AND B.[WarehouseID] = T.[WarehouseID]
+                        AND B.[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND B.[GradeID] = T.[GradeID]
+                        AND (B.[UseByDate] = T.[UseByDate] OR (B.[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+                        AND (B.[MfgDate] = T.[MfgDate] OR (B.[MfgDate] IS NULL AND T.[MfgDate] IS NULL)))
+    UPDATE [WMS_ProdWHBatch] SET [SOHQty] = [WMS_ProdWHBatch].[SOHQty] + T.[Qty]
+    FROM [WMS_ProdWHBatch]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWHBatch].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWHBatch].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWHBatch].[WarehouseID] = T.[WarehouseID] AND [WMS_ProdWHBatch].[Serial_Batch] = ISNULL(T.[Serial_Batch], '')
+        AND [WMS_ProdWHBatch].[GradeID] = T.[GradeID]
+        AND ([WMS_ProdWHBatch].[UseByDate] = T.[UseByDate] OR ([WMS_ProdWHBatch].[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+        AND ([WMS_ProdWHBatch].[MfgDate] = T.[MfgDate] OR ([WMS_ProdWHBatch].[MfgDate] IS NULL AND T.[MfgDate] IS NULL))
+    WHERE T.[ID] = @TransactionID
+    INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT PW.[ID] FROM [WMS_ProdWH] AS PW WHERE PW.[PrincipalID] = T.[PrincipalID] AND PW.[ProductID] = T.[ProductID] AND PW.[WarehouseID] = T.[WarehouseID])
+    UPDATE [WMS_ProdWH] SET [SOHQty] = [WMS_ProdWH].[SOHQty] + T.[Qty]
+    FROM [WMS_ProdWH]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWH].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWH].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWH].[WarehouseID] = T.[WarehouseID]
+    WHERE T.[ID] = @TransactionID
+    UPDATE [WMS_StockTransaction] SET [IsProcessed] = 1 WHERE [ID] = @TransactionID
+END
+GO
+CREATE PROCEDURE dbo.SummariseCountLines @StocktakeID INT
+AS
+BEGIN
+    UPDATE [StocktakeLine] SET [CountQty] = (SELECT SUM(C.[CountQty]) FROM [StocktakeLineCount] AS C WHERE C.[StocktakeLineID] = [StocktakeLine].[ID])
+    WHERE [StocktakeLine].[StocktakeID] = @StocktakeID
+      AND EXISTS (SELECT C.[ID] FROM [StocktakeLineCount] AS C WHERE C.[StocktakeLineID] = [StocktakeLine].[ID])
+END
+GO
+-- Picking: the batch bins of a product in a warehouse (a principal's, or any with -1) that hold stock, best
+-- first by PickRating (earliest use-by, then earliest receipt), with the bin's access rating (NumField1 of
+-- its access rating row), BarredFlag for inactive bins or stock held by a stocktake, the product's shelf
+-- life in days and the per cent of it left on the pick date.
+CREATE FUNCTION dbo.GetPickBins (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @SOHQty DECIMAL(18,6),
+    @PackageID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT BB.[ID], BB.[PrincipalID], BB.[ProductID], BB.[WarehouseID], BB.[BinLocationID], BB.[Serial_Batch], BB.[GradeID],
+           BB.[UseByDate], BB.[MfgDate], BB.[LastReceiptDate], BB.[SOHQty], BB.[ReservedQty],
+           ISNULL((SELECT MIN(B.[ID]) FROM [WMS_ProdWHBatch] AS B
+                   WHERE B.[PrincipalID] = BB.[PrincipalID] AND B.[ProductID] = BB.[ProductID] AND B.[WarehouseID] = BB.[WarehouseID]
+                     AND B.[Serial_Batch] = BB.[Serial_Batch] AND B.[GradeID] = BB.[GradeID]), 0) AS [ProdWHBatchID],
+           0 AS [PackageID],
+           CASE WHEN Bin.[Active] = 0 OR BB.[InStockTake] = 1 THEN 1 ELSE 0 END AS [BarredFlag],
+           0 - DATEDIFF(dd, @PickDate, ISNULL(BB.[UseByDate], ISNULL(BB.[LastReceiptDate], @PickDate))) AS [PickRating],
+           ISNULL(P_Access.[NumField1], 0) AS [AccessRating],
+           dbo.GetProductShelfLifeDays(BB.[ProductID]) AS [ProductShelfLifeInDays],
+           CASE WHEN BB.[UseByDate] IS NULL OR dbo.GetProductShelfLifeDays(BB.[ProductID]) = 0 THEN 0
+                ELSE CAST(ROUND(DATEDIFF(dd, @PickDate, BB.[UseByDate]) * 100.0 / dbo.GetProductShelfLifeDays(BB.[ProductID]), 0) AS INT) END AS [ShelfLifeRemainingPerc]
+    FROM [WMS_ProdWHBatchBin] AS BB
+    INNER JOIN [WMS_BinLocation] AS Bin ON Bin.[ID] = BB.[BinLocationID]
+    LEFT JOIN [Param] AS P_Access ON P_Access.[ID] = Bin.[AccessRatingID]
+    WHERE BB.[ProductID] = @ProductID AND BB.[WarehouseID] = @WarehouseID
+      AND (@PrincipalID = -1 OR BB.[PrincipalID] = @PrincipalID)
+      AND BB.[SOHQty] > 0
+)
+GO
+-- Cycle counts: the products of a warehouse (a principal's, or all with 0) holding stock and not in an
+-- active count, with their cycle count category (the product's, else the product warehouse's); and a
+-- product warehouse's category set from its despatches over the setup's months of analysis: the
+-- principal's active category with the most MinDespatches it reaches, else the setup's default.
+CREATE FUNCTION dbo.GetCycleCountProducts (@WarehouseID INT, @CountDate DATETIME, @PrincipalID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT PW.[ProductID], PW.[PrincipalID],
+           CASE WHEN [Product].[CycleCountCategoryID] > 0 THEN [Product].[CycleCountCategoryID] ELSE PW.[CycleCountCategoryID] END AS [CycleCountCategoryID]
+    FROM [WMS_ProdWH] AS PW
+    INNER JOIN [Product] ON [Product].[ID] = PW.[ProductID]
+    WHERE PW.[WarehouseID] = @WarehouseID AND (@PrincipalID = 0 OR PW.[PrincipalID] = @PrincipalID) AND PW.[SOHQty] > 0
+      AND NOT EXISTS (SELECT L.[ID] FROM [WMS_CycleCountLine] AS L
+                      INNER JOIN [WMS_CycleCountHeader] AS H ON H.[ID] = L.[CycleCountID]
+                      WHERE H.[WarehouseID] = @WarehouseID AND H.[Active] = 1 AND H.[CountDate] <= @CountDate
+                        AND L.[ProductID] = PW.[ProductID] AND L.[PrincipalID] = PW.[PrincipalID])
+)
+GO
+CREATE PROCEDURE dbo.UpdateProdWHCycleCountCategoryCustOrd @ProdWHID INT
+AS
+BEGIN
+    UPDATE [WMS_ProdWH] SET [CycleCountCategoryID] = ISNULL((
+        SELECT TOP 1 C.[ID] FROM [WMS_CycleCountCategory] AS C
+        WHERE C.[PrincipalID] = [WMS_ProdWH].[PrincipalID] AND C.[Active] = 1
+          AND C.[MinDespatches] <= (SELECT COUNT(*) FROM [CustomerOrderLine] AS COL
+                                    INNER JOIN [CustomerOrder] AS CO ON CO.[ID] = COL.[CustomerOrderID]
+                                    WHERE COL.[ProductID] = [WMS_ProdWH].[ProductID] AND CO.[WarehouseID] = [WMS_ProdWH].[WarehouseID]
+                                      AND COL.[QtyShipped] > 0
+                                      AND CO.[DespatchDate] >= DATEADD(mm, 0 - ISNULL((SELECT TOP 1 [NumMonthsAnalysis] FROM [WMS_CycleCountSetup] ORDER BY [ID]), 12), GETDATE()))
+        ORDER BY C.[MinDespatches] DESC), ISNULL((SELECT TOP 1 [DefaultCategoryID] FROM [WMS_CycleCountSetup] ORDER BY [ID]), 0))
+    WHERE [ID] = @ProdWHID
+END
+GO
+-- The records storage statuses: a record's current status (NumField1 and Code hold eRMS_RecordCurStatus) and
+-- its active status (eRMS_RecordActStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '1', 'Receipted', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '2', 'Put away', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '3', 'In storage', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '4', 'Picking', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '5', 'Picked', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '6', 'Signed out', 6)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '7', 'Transfer', 7)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '8', 'Movement', 8)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_ACTIVESTATUS', '1', 'Open', 1)
+GO
 -- The stock order statuses (NumField1 and Value hold StockOrderStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'ENT', 'Entered', 1, '1')
 GO

@@ -45,4 +45,49 @@ Public Class RecordsStorageTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub RecordsNestedInEachOtherKnowTheirLevelsAndDescendants()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
+        Dim typBox As New cls_RMS_Records With {.Title = "Box 1"}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
+        Dim typFile As New cls_RMS_Records With {.Title = "File A", .ParentID = typBox.ID}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typFile, typConnection))
+        Dim typLetter As New cls_RMS_Records With {.Title = "Letter", .ParentID = typFile.ID}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typLetter, typConnection))
+        Dim typLoose As New cls_RMS_Records With {.Title = "Loose file"}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typLoose, typConnection))
+
+        Assert.True(clsRMS_Records.GetRMS_Records(typBox.ID, typConnection)._IsParent)
+        Assert.False(clsRMS_Records.GetRMS_Records(typLetter.ID, typConnection)._IsParent)
+        Assert.Equal(2, clsRMS_Records.CountDescendants(typBox.ID, typConnection))
+        Assert.Equal(3, clsRMS_Records.GetLevel(typLetter.ID, typConnection))
+        Assert.Equal(2, clsRMS_Records.GetMaxDescLevel(typBox.ID, typConnection))
+        Assert.Equal(3, clsRMS_Records.GetMaxLevel(typFile.ID, typConnection))
+        Assert.Equal(4, clsRMS_Records.CheckNewLevel(typLetter.ID, typLoose.ID, typConnection))
+        Assert.True(clsRMS_Records.ParentIsChild(typBox.ID, typLetter.ID, typConnection))
+        Assert.False(clsRMS_Records.ParentIsChild(typLetter.ID, typBox.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ACompletedMoveOfABoxMovesTheFilesStoredWithItToo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
+        Dim lInStorageID As Long = clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.InStorage, typConnection)
+        Dim typBox As New cls_RMS_Records With {.Title = "Box 1", .WarehouseID = 2, .LocationID = 5, .CurStatusID = lInStorageID}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
+        Dim typFile As New cls_RMS_Records With {.Title = "File A", .ParentID = typBox.ID, .WarehouseID = 2, .LocationID = 5, .CurStatusID = lInStorageID}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typFile, typConnection))
+        Dim typTransfer As New cls_RMS_Transfers With {.RecordID = typBox.ID, .OldWarehouseID = 2, .NewWarehouseID = 2, .OldLocationID = 5, .NewLocationID = 9,
+            .TransferDate = Today, .CompletionDate = Today, .Status = eRMS_TransferStatus.Completed, .CurStatusID = lInStorageID, .Descendants = 1}
+
+        Assert.True(clsRMS_Transfers.InsertRMS_Transfers(typTransfer, typConnection))
+
+        Assert.Equal(9L, clsRMS_Records.GetRMS_Records(typBox.ID, typConnection).LocationID)
+        Assert.Equal(9L, clsRMS_Records.GetRMS_Records(typFile.ID, typConnection).LocationID)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RMS_Transfers]").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
