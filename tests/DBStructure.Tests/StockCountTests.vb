@@ -241,4 +241,70 @@ Public Class StockCountTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A warehouse with an area, bin A-01 in it and 10 of a grouped product there. Returns {warehouse, bin, product, batch bin}.</summary>
+    Private Shared Function SeedTenToCount(typConnection As clsConnectionVars) As Long()
+        Dim lIDs(3) As Long
+        With typConnection.dbcConnector
+            Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "HARDWARE", 0)
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH6', 'Counted warehouse')"))
+            lIDs(0) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_WHArea] ([WarehouseID], [AreaCode], [Description], [Active]) VALUES (@WarehouseID, 'MAIN', 'Main area', 1)", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [WHAreaID], [Code], [Description]) VALUES (@WarehouseID, @AreaID, 'A-01', 'Aisle A')", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@AreaID", .Identity}}))
+            lIDs(1) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [ProductGroupID]) VALUES ('HINGE', 'Hinge', @GroupID)", New Hashtable From {{"@GroupID", lGroupID}}))
+            lIDs(2) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 10)", New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
+            lIDs(3) = .Identity
+        End With
+        Return lIDs
+    End Function
+
+    <Fact>
+    Public Sub ANewStocktakeTakesTheWarehousesStockAndFindsNoConflict()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedTenToCount(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
+        Dim typStocktake As New cls_Stocktake With {.Description = "Full count", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .IsFullWarehouseStocktake = DBConnector.YesNoType.Yes, .DateCreated = Now}
+
+        Assert.False(clsStocktake.StocktakeConflictExist(typStocktake, False, typConnection))
+        Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
+
+        Dim rowLine As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [WHBatchBinID], [SOHQty], [LineNo] FROM [StocktakeLine] WHERE [StocktakeID] = " & typStocktake.ID).Tables(0).Rows(0)
+        Assert.Equal(lIDs(3), CLng(rowLine("WHBatchBinID")))
+        Assert.Equal(10D, CDec(rowLine("SOHQty")))
+        Assert.Equal(1L, CLng(rowLine("LineNo")))
+        Assert.Equal("ST0001", clsStocktake.GetStocktake(typStocktake.ID, False, typConnection).SnapshotNo)
+        Assert.Equal(1D, ReadValue(typConnection, "SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = @ID", lIDs(3)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StockHeldByAnotherStocktakeIsAConflict()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedTenToCount(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Stocktake] ([Description], [WarehouseID], [StocktakeStatusID]) VALUES ('Open count', @WarehouseID, @StatusID)", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@StatusID", dicStatus(eStocktakeStatus.Generated)}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [InStockTake] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(3)}}))
+
+        Assert.True(clsStocktake.StocktakeConflictExist(New cls_Stocktake With {.WarehouseID = lIDs(0)}, False, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CountsSummariseIntoEachLinesCountedQuantity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedStocktake(typConnection, dicStatus(eStocktakeStatus.Generated))
+        For Each dCount As Integer In {3, 5}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [StocktakeLineCount] ([StocktakeID], [StocktakeLineID], [CountQty]) VALUES (@StocktakeID, @LineID, @Count)",
+                                                           New Hashtable From {{"@StocktakeID", lIDs(2)}, {"@LineID", lIDs(3)}, {"@Count", dCount}}))
+        Next
+
+        Assert.True(clsStocktakeLineCount.SummariseCountLines(clsStocktake.GetStocktake(lIDs(2), False, typConnection), typConnection))
+
+        Assert.Equal(8D, ReadValue(typConnection, "SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = @ID", lIDs(3)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
