@@ -307,4 +307,72 @@ Public Class StockCountTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CycleCountGenerationCountsAPrincipalsStockedProductOnACountingDay()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "CYCLE_COUNT_NUMBER", "WMS_CycleCountHeader", "CountNumber", "CC")
+        Dim typCategory As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .MinCounts = 12}
+        Dim lIDs(2) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [UseCycleCounting]) VALUES ('WH7', 'Cycled warehouse', 1)"))
+            lIDs(0) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([CycleCountLength], [UseCycleCounting]) VALUES (6, 1)"))
+            lIDs(1) = .Identity
+            typCategory.PrincipalID = lIDs(1)
+            Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typCategory, typConnection))
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID], [CycleCountCategoryID]) VALUES ('BOLT', 'Bolt', @PrincipalID, @CategoryID)", New Hashtable From {{"@PrincipalID", lIDs(1)}, {"@CategoryID", typCategory.ID}}))
+            lIDs(2) = .Identity
+            Dim colStock As New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@PrincipalID", lIDs(1)}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [PrincipalID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @PrincipalID, 10)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_CycleCountDays] ([WarehouseID], [PrincipalID], [MondayFlag], [TuesdayFlag], [WednesdayFlag], [ThursdayFlag], [FridayFlag], [SaturdayFlag], [SundayFlag]) VALUES (@WarehouseID, @PrincipalID, 1, 1, 1, 1, 1, 1, 1)", colStock))
+        End With
+        Dim clsGeneration As New clsCycleCountGeneration
+
+        clsGeneration.GenerateCycleCounts(typConnection, lIDs(0), Today, 0, lIDs(1))
+
+        Dim typCount As cls_WMS_CycleCountHeader = clsCycleCountHeader.GetWMS_CycleCountHeader(" WHERE [WarehouseID] = " & lIDs(0), typConnection)
+        Assert.Equal(Today, typCount.CountDate.Date)
+        Assert.Equal(lIDs(1), typCount.PrincipalID)
+        Assert.Equal(lIDs(2), CLng(typConnection.dbcConnector.GetDataSet("SELECT [ProductID] FROM [WMS_CycleCountLine] WHERE [CycleCountID] = " & typCount.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductWarehousesCycleCountCategoryFollowsItsDespatches()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWarehouseID, lPrincipalID As Long
+        Dim lProdWH(1) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [UseCycleCounting]) VALUES ('WH8', 'Cycled warehouse', 1)"))
+            lWarehouseID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([UseCycleCounting]) VALUES (1)"))
+            lPrincipalID = .Identity
+        End With
+        Dim typFast As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .PrincipalID = lPrincipalID, .MinDespatches = 2}
+        Dim typSlow As New cls_WMS_CycleCountCategory With {.Code = "C", .Description = "Slow movers", .PrincipalID = lPrincipalID, .MinDespatches = 0}
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typFast, typConnection))
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typSlow, typConnection))
+        With typConnection.dbcConnector
+            For nProduct As Integer = 0 To 1
+                Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID]) VALUES (@Code, @Code, @PrincipalID)", New Hashtable From {{"@Code", {"FAST", "SLOW"}(nProduct)}, {"@PrincipalID", lPrincipalID}}))
+                Dim colStock As New Hashtable From {{"@ProductID", .Identity}, {"@WarehouseID", lWarehouseID}, {"@PrincipalID", lPrincipalID}, {"@Despatched", Today.AddDays(-5)}}
+                Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [PrincipalID], [Active]) VALUES (@ProductID, @WarehouseID, @PrincipalID, 1)", colStock))
+                lProdWH(nProduct) = .Identity
+                If nProduct = 0 Then
+                    For nOrder As Integer = 1 To 2
+                        Assert.True(.ExecSQL("INSERT INTO [CustomerOrder] ([WarehouseID], [DespatchDate]) VALUES (@WarehouseID, @Despatched)", colStock))
+                        colStock("@OrderID") = .Identity
+                        Assert.True(.ExecSQL("INSERT INTO [CustomerOrderLine] ([CustomerOrderID], [ProductID], [QtyOrdered], [QtyShipped]) VALUES (@OrderID, @ProductID, 3, 3)", colStock))
+                    Next
+                End If
+            Next
+        End With
+
+        Call New clsCycleCountCategoryUpdate().UpdateWarehouseCategories(lWarehouseID, typConnection)
+
+        Assert.Equal(CDec(typFast.ID), ReadValue(typConnection, "SELECT [CycleCountCategoryID] FROM [WMS_ProdWH] WHERE [ID] = @ID", lProdWH(0)))
+        Assert.Equal(CDec(typSlow.ID), ReadValue(typConnection, "SELECT [CycleCountCategoryID] FROM [WMS_ProdWH] WHERE [ID] = @ID", lProdWH(1)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
