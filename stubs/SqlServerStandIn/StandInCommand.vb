@@ -102,6 +102,11 @@ Public Class StandInCommand
         For Each prm As StandInParameter In _prmParameters
             Dim prmSqlite As New SqliteParameter(prm.SqliteName, If(prm.Value, DBNull.Value))
             If prm.DbTypeSet Then prmSqlite.DbType = prm.DbType
+            ' A date goes in as the text that GETDATE and the rewritten date literals give, so that they compare.
+            If TypeOf prm.Value Is DateTime Then
+                prmSqlite.DbType = DbType.String
+                prmSqlite.Value = CDate(prm.Value).ToString(TSqlDates.DateFormat, Globalization.CultureInfo.InvariantCulture)
+            End If
             cmd.Parameters.Add(prmSqlite)
         Next
         If dicVariables IsNot Nothing Then
@@ -172,6 +177,30 @@ Public Class StandInCommand
                     End Using
                 Case StatementKind.Exec
                     RunProcedure(st, ds, dicVariables, iAffected)
+                Case StatementKind.OutputInto
+                    ' OUTPUT ... INTO: the rows the statement returns are written into the table.
+                    Dim lstRows As New List(Of Object())
+                    Using cmd = NewSqliteCommand(st.Sql, dicVariables)
+                        Using rdr = cmd.ExecuteReader()
+                            While rdr.Read()
+                                Dim aoRow(rdr.FieldCount - 1) As Object
+                                rdr.GetValues(aoRow)
+                                lstRows.Add(aoRow)
+                            End While
+                            iAffected = Math.Max(iAffected, 0) + Math.Max(rdr.RecordsAffected, 0)
+                        End Using
+                    End Using
+                    For Each aoRow In lstRows
+                        Dim asValues As New List(Of String)
+                        Dim dicRow = NewVariables()
+                        For k As Integer = 0 To aoRow.Length - 1
+                            asValues.Add("@__output" & k)
+                            dicRow("@__output" & k) = aoRow(k)
+                        Next
+                        Using cmd = NewSqliteCommand(st.Routine & " VALUES (" & String.Join(", ", asValues) & ")", dicRow)
+                            cmd.ExecuteNonQuery()
+                        End Using
+                    Next
                 Case StatementKind.Return
                     If st.Sql IsNot Nothing Then
                         Using cmd = NewSqliteCommand(st.Sql, dicVariables)
