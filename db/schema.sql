@@ -6289,6 +6289,66 @@ RETURN (
       AND BB.[SOHQty] > 0
 )
 GO
+-- Storage charging: each day from the start to the end date, the stock of each product in each bin of a
+-- warehouse (a principal's, or all with 0) at the end of that day (its batch bins' stock less the stock
+-- transactions dated after it), where there was any; the receipt-date form charges a day only once the
+-- receipt it came from is older than the principal's free storage days. And the receipt dates that stock
+-- coming back (a reversed despatch) is put against: the batch's latest receipt, else today.
+CREATE FUNCTION dbo.GetStorageChargeDetail (@WarehouseID INT, @PrincipalID INT, @StartDate DATETIME, @EndDate DATETIME)
+RETURNS TABLE
+AS
+RETURN
+    WITH ChargeDays ([ChargeDate]) AS (
+        SELECT @StartDate
+        UNION ALL
+        SELECT DATEADD(dd, 1, [ChargeDate]) FROM ChargeDays WHERE DATEADD(dd, 1, [ChargeDate]) <= @EndDate
+    )
+    SELECT Stock.[PrincipalID], Stock.[ChargeDate], Stock.[ProductID], Stock.[BinLocationID], Stock.[MaxQty], 1 AS [ChargeFlag]
+    FROM (
+        SELECT BB.[PrincipalID], ChargeDays.[ChargeDate], BB.[ProductID], BB.[BinLocationID],
+               SUM(BB.[SOHQty]) - ISNULL((SELECT SUM(T.[Qty]) FROM [WMS_StockTransaction] AS T
+                                          WHERE T.[PrincipalID] = BB.[PrincipalID] AND T.[ProductID] = BB.[ProductID]
+                                            AND T.[WarehouseID] = @WarehouseID AND T.[BinLocationID] = BB.[BinLocationID]
+                                            AND T.[DocumentDate] >= DATEADD(dd, 1, ChargeDays.[ChargeDate])), 0) AS [MaxQty]
+        FROM ChargeDays
+        CROSS JOIN [WMS_ProdWHBatchBin] AS BB
+        WHERE BB.[WarehouseID] = @WarehouseID AND (@PrincipalID = 0 OR BB.[PrincipalID] = @PrincipalID)
+        GROUP BY BB.[PrincipalID], ChargeDays.[ChargeDate], BB.[ProductID], BB.[BinLocationID]
+    ) AS Stock
+    WHERE Stock.[MaxQty] > 0
+GO
+CREATE FUNCTION dbo.GetStorageChargeDetail_ReceiptDate (@WarehouseID INT, @PrincipalID INT, @StartDate DATETIME, @EndDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[ProductID], Detail.[BinLocationID], Detail.[MaxQty],
+           CASE WHEN EXISTS (SELECT R.[ID] FROM [WMS_ProdWHBatchBinReceipt] AS R
+                             INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                             WHERE BB.[PrincipalID] = Detail.[PrincipalID] AND BB.[ProductID] = Detail.[ProductID]
+                               AND BB.[WarehouseID] = @WarehouseID AND BB.[BinLocationID] = Detail.[BinLocationID]
+                               AND R.[SOHQty] > 0
+                               AND DATEADD(dd, ISNULL([WMS_Principal].[FreeStorageDays], 0), R.[ReceiptDate]) <= Detail.[ChargeDate])
+                  OR NOT EXISTS (SELECT R.[ID] FROM [WMS_ProdWHBatchBinReceipt] AS R
+                                 INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                                 WHERE BB.[PrincipalID] = Detail.[PrincipalID] AND BB.[ProductID] = Detail.[ProductID]
+                                   AND BB.[WarehouseID] = @WarehouseID AND BB.[BinLocationID] = Detail.[BinLocationID])
+                THEN 1 ELSE 0 END AS [ChargeFlag]
+    FROM dbo.GetStorageChargeDetail(@WarehouseID, @PrincipalID, @StartDate, @EndDate) AS Detail
+    LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Detail.[PrincipalID]
+)
+GO
+CREATE FUNCTION dbo.GetStockReceiptDates (@Qty DECIMAL(18,6), @ProductID INT, @WarehouseID INT, @SerialBatch NVARCHAR(50), @UseByDate DATETIME, @MfgDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT ISNULL((SELECT MAX(R.[ReceiptDate]) FROM [WMS_ProdWHBatchBinReceipt] AS R
+                   INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                   WHERE BB.[ProductID] = @ProductID AND BB.[WarehouseID] = @WarehouseID AND BB.[Serial_Batch] = ISNULL(@SerialBatch, '')
+                     AND (BB.[UseByDate] = @UseByDate OR (BB.[UseByDate] IS NULL AND @UseByDate IS NULL))
+                     AND (BB.[MfgDate] = @MfgDate OR (BB.[MfgDate] IS NULL AND @MfgDate IS NULL))), GETDATE()) AS [ReceiptDate],
+           @Qty AS [Quantity]
+)
+GO
 -- Cycle counts: the products of a warehouse (a principal's, or all with 0) holding stock and not in an
 -- active count, with their cycle count category (the product's, else the product warehouse's); and a
 -- product warehouse's category set from its despatches over the setup's months of analysis: the

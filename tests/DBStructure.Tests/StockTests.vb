@@ -156,4 +156,36 @@ Public Class StockTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub StorageChargeDaysTakeEachDaysClosingStockInEachBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_StockTransaction] ([ProductID], [WarehouseID], [BinLocationID], [Qty], [DocumentDate]) VALUES (@ProductID, @WarehouseID, @BinID, 4, @Date)",
+                                                       New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}, {"@Date", New Date(2024, 3, 2)}}))
+
+        Dim dvDays As DataView = clsStorageChargeDetail.GenerateStorageChargeDetail_PerDay(0, lIDs(0), New Date(2024, 3, 1), New Date(2024, 3, 3), False, typConnection)
+
+        Assert.Equal({6D, 10D, 10D}, dvDays.Cast(Of DataRowView).Select(Function(r) CDec(r("Qty"))).ToArray())
+        Assert.Equal(New Date(2024, 3, 1), CDate(dvDays(0)("ChargeDate")).Date)
+        Assert.Equal("A-01", dvDays(0)("BinLocationCode").ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StockWithinThePrincipalsFreeStorageDaysIsNotCharged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([FreeStorageDays]) VALUES (2)"))
+            Dim colStock As New Hashtable From {{"@PrincipalID", .Identity}, {"@BatchBinID", lIDs(3)}, {"@Received", New Date(2024, 3, 1)}}
+            Assert.True(.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [PrincipalID] = @PrincipalID", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBinReceipt] ([ProdWHBatchBinID], [ReceiptDate], [SOHQty]) VALUES (@BatchBinID, @Received, 10)", colStock))
+        End With
+
+        Dim dvDays As DataView = clsStorageChargeDetail.GenerateStorageChargeDetail_PerDay(0, lIDs(0), New Date(2024, 3, 1), New Date(2024, 3, 4), True, typConnection)
+
+        Assert.Equal({0, 0, 1, 1}, dvDays.Cast(Of DataRowView).Select(Function(r) CInt(r("ChargeFlag"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
