@@ -6104,6 +6104,23 @@ BEGIN
                    WHERE [Product].[ID] = @ProductID), 0)
 END
 GO
+-- Receipt and batch card labels: a product's allergens, and for a made product (MakeItem) its components'
+-- allergens, as one text. Nothing in src/ keeps allergens (no table, column or parameter holds them), so
+-- every product has none and the labels print an empty Allergens field.
+CREATE FUNCTION dbo.GetProductAllergens (@ProductID INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    RETURN NULL
+END
+GO
+CREATE FUNCTION dbo.GetProductComponentAllergens (@ProductID INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    RETURN NULL
+END
+GO
 -- Records storage: a record's descendants (RecordID, their ParentID and depth below the record, 1 for its
 -- children), its level (1 for a record without parent), the deepest level below it, the deepest level
 -- reached under it, and the level its deepest descendant would reach if it were placed under a new parent.
@@ -6471,6 +6488,20 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
  LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderPrePlanning].[BinLocationID]
  LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
  WHERE [StockOrderLine].[StockOrderID] = %StockOrderID%', '[StockOrderPrePlanning].[ID]', 'Stock order pre-planned bins')
+GO
+-- The alternate batch print (STOCK_DIRECT_RECEIPT default SO_USE_ALTBATCH): an order's batch details summed
+-- per line, batch, dates, grade and bin, so a batch received on several packages prints once a bin.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdStockOrderBatches_Print',
+'SELECT MIN([StockOrderBatchDetail].[ID]) AS [ID], [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch],
+ [StockOrderBatchDetail].[UseByDate], [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID],
+ SUM([StockOrderBatchDetail].[QtyOrdered]) AS [QtyOrdered], SUM([StockOrderBatchDetail].[QtyReceived]) AS [QtyReceived],
+ ISNULL([GradeParam].[Code], '''') AS [GradeCode], ISNULL([WMS_BinLocation].[Code], '''') AS [BinLocationCode]
+ FROM [StockOrderBatchDetail]
+ LEFT JOIN [Param] AS [GradeParam] ON [GradeParam].[ID] = [StockOrderBatchDetail].[GradeID]
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderBatchDetail].[BinLocationID]
+ WHERE [StockOrderBatchDetail].[StockOrderID] = %StockOrderID%
+ GROUP BY [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch], [StockOrderBatchDetail].[UseByDate],
+ [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID], [GradeParam].[Code], [WMS_BinLocation].[Code]', 'MIN([StockOrderBatchDetail].[ID])', 'Stock order batch details to print')
 GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)

@@ -333,6 +333,54 @@ Public Class WarehouseTests
     End Sub
 
     <Fact>
+    Public Sub TheAlternateBatchPrintSumsABatchReceivedTwiceIntoTheSameBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
+        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Dim typReceipt As cls_StockOrder = clsStockOrder.GetStockOrder(typOrder.ID, typConnection)
+        typReceipt._IsReceipt = True
+        typReceipt.ReceiptDate = Today
+        typReceipt.StatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
+        With typReceipt.StockOrderLines(0)
+            .QtyReceived = 6
+            .BatchDetailLines.Add(New cls_StockOrderBatchDetail With {.QtyOrdered = 4, .QtyReceived = 4, .SerialBatch = "B1", .BinLocationID = lIDs(2)})
+            .BatchDetailLines.Add(New cls_StockOrderBatchDetail With {.QtyOrdered = 2, .QtyReceived = 2, .SerialBatch = "B1", .BinLocationID = lIDs(2)})
+        End With
+        Assert.True(clsStockOrder.UpdateStockOrder(typReceipt, False, typConnection))
+
+        Dim dtvPrint As DataView = clsStockOrderBatchDetail.GetStockorderBatchDetails(typOrder.ID, typConnection, "grdStockOrderBatches_Print")
+
+        Assert.Equal(2, clsStockOrderBatchDetail.GetStockorderBatchDetails(typOrder.ID, typConnection).Count)
+        Assert.Equal(1, dtvPrint.Count)
+        Assert.Equal(6D, CDec(dtvPrint(0)("QtyReceived")))
+        Assert.Equal("B-01", dtvPrint(0)("BinLocationCode").ToString())
+        Assert.Equal(typReceipt.StockOrderLines(0).ID, CLng(dtvPrint(0)("StockOrderLineID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnOrderLinesReceiptLabelsAreCountedInItsStorageUnitsWithNoAllergens()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
+        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
+
+        Dim dtsLabels As DataSet = clsStockOrderReceiptLabels.GetReceiptLabelCountData(typOrder.ID, 0, lReceiptedID, 1, 0, typConnection)
+
+        Dim rowLabel As DataRow = dtsLabels.Tables(0).Rows.Cast(Of DataRow)().Single()
+        Assert.Equal(6D, CDec(rowLabel("NoLabels")))
+        Assert.Equal("NUT", rowLabel("ProductCode").ToString())
+        Assert.Equal("", rowLabel("Allergens").ToString())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ACancelledPackageTakesItsStockOutAndCancelsItsNumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ProductTests.AddPreference(typConnection, "PACKAGE", "REASON_FOR_CANCEL_PACKAGE", TestDatabase.AddParam(typConnection, "STOCK_ADJUST_REASON", "DAMAGED", 0))
