@@ -6420,6 +6420,13 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_C
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_ACTIVESTATUS', '1', 'Open', 1)
 GO
+-- A reservation's status (NumField1 holds eRMS_ReservationStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '1', 'Active', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '2', 'Signed out', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '3', 'Cancelled', 3)
+GO
 -- The stock order statuses (NumField1 and Value hold StockOrderStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'ENT', 'Entered', 1, '1')
 GO

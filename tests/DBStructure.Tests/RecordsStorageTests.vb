@@ -90,4 +90,76 @@ Public Class RecordsStorageTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ReservingABoxReservesTheFilesInItAndAnOverlappingRequestClashesWithThem()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
+        Dim typBox As New cls_RMS_Records With {.Title = "Box 1"}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
+        Dim typFile As New cls_RMS_Records With {.Title = "File A", .ParentID = typBox.ID}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typFile, typConnection))
+        Dim typCriteria As New cls_RMS_ReservationSearchCriteria With {.lRecordID = typBox.ID, .lParentID = typBox.ID, .dteFromDate = Today.AddDays(1), .dteToDate = Today.AddDays(3),
+            .lResStatusID_Active = clsRMS_ReservationStatusVar.GetStatusID(eRMS_ReservationStatus.Active, typConnection),
+            .lResStatusID_SignedOut = clsRMS_ReservationStatusVar.GetStatusID(eRMS_ReservationStatus.SignedOut, typConnection)}
+        Dim typReservation As New cls_RMS_Reservations With {.RecordID = typBox.ID, .FromDate = typCriteria.dteFromDate, .ToDate = typCriteria.dteToDate,
+            .ReservedByID = 4, .StatusID = typCriteria.lResStatusID_Active, .ReceiverName = "Legal", ._IsParentReservation = True}
+
+        Assert.True(clsRMS_Reservations.InsertRMS_Reservations(typReservation, typCriteria, typConnection))
+
+        Dim lParentID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RMS_Reservations] WHERE [RecordID] = " & typBox.ID).Tables(0).Rows(0)(0))
+        Dim typChild As cls_RMS_Reservations = clsRMS_Reservations.GetRMS_Reservations(" WHERE [RecordID] = " & typFile.ID, typConnection)
+        Assert.Equal(lParentID, typChild.ParentResID)
+        Assert.Equal("Legal", typChild.ReceiverName)
+        Assert.True(clsRMS_Reservations.GetRMS_Reservations(lParentID, typConnection)._IsParentReservation)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RMS_Transactions] WHERE [ReferenceID] IN (SELECT [ID] FROM [RMS_Reservations])").Tables(0).Rows.Count)
+        Dim typLater As New cls_RMS_ReservationSearchCriteria With {.lParentID = typBox.ID, .dteFromDate = Today.AddDays(2), .dteToDate = Today.AddDays(5),
+            .lResStatusID_Active = typCriteria.lResStatusID_Active, .lResStatusID_SignedOut = typCriteria.lResStatusID_SignedOut}
+        Assert.True(clsRMS_Reservations.CheckDescendantReservations(typLater, typConnection))
+        typLater.dteFromDate = Today.AddDays(3)
+        Assert.False(clsRMS_Reservations.CheckDescendantReservations(typLater, typConnection))
+        Assert.Equal(1, clsRMS_Reservations.CountDescendantsReservations(New cls_RMS_StatusUpdate With {.RecordID = typBox.ID, .ParentResID = lParentID}, typConnection))
+        Assert.True(clsRMS_Reservations.CheckParentReservations(typFile.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PickingAReservedBoxQueuesItAndItsFilesAndCompletingOrCancellingSetsTheirStatus()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
+        Dim lInStorageID As Long = clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.InStorage, typConnection)
+        Dim typBox As New cls_RMS_Records With {.Title = "Box 1", .WarehouseID = 2, .LocationID = 5, .CurStatusID = lInStorageID}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
+        Dim typFile As New cls_RMS_Records With {.Title = "File A", .ParentID = typBox.ID, .WarehouseID = 2, .LocationID = 5, .CurStatusID = lInStorageID}
+        Assert.True(clsRMS_Records.InsertRMS_Records(typFile, typConnection))
+        Dim typCriteria As New cls_RMS_ReservationSearchCriteria With {.lParentID = typBox.ID, .dteFromDate = Today, .dteToDate = Today.AddDays(3),
+            .lResStatusID_Active = clsRMS_ReservationStatusVar.GetStatusID(eRMS_ReservationStatus.Active, typConnection),
+            .lResStatusID_SignedOut = clsRMS_ReservationStatusVar.GetStatusID(eRMS_ReservationStatus.SignedOut, typConnection)}
+        Assert.True(clsRMS_Reservations.InsertRMS_Reservations(New cls_RMS_Reservations With {.RecordID = typBox.ID, .FromDate = Today, .ToDate = Today.AddDays(3),
+            .StatusID = typCriteria.lResStatusID_Active, ._IsParentReservation = True}, typCriteria, typConnection))
+        Dim lParentResID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RMS_Reservations] WHERE [RecordID] = " & typBox.ID).Tables(0).Rows(0)(0))
+        Dim typUnit As New cls_RMS_StorageUnit With {.Code = "MOB1", .WarehouseID = 2, .Carriages = 2}
+        Assert.True(clsRMS_StorageUnit.InsertRMS_StorageUnit(typUnit, typConnection))
+        Dim lPickingID As Long = clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.Picking, typConnection)
+
+        Assert.True(clsRMS_Process.Insert_PickRecords(New cls_RMS_StatusUpdate With {.RecordID = typBox.ID, .ParentResID = lParentResID, .WarehouseID = 2, .RecStatusID = lPickingID,
+            .PrevRecStatusID = lInStorageID, .TransactionType = eRMS_TransactionType.Pick, .ProcessDescendants = True, .PickPutawayType = eRMS_PickPutawayType.Reservation}, typConnection))
+
+        Assert.Equal(lPickingID, clsRMS_Records.GetRMS_Records(typFile.ID, typConnection).CurStatusID)
+        Assert.Equal(lParentResID, clsRMS_Records.GetRMS_Records(typFile.ID, typConnection).ReservationID)
+        Dim typBoxPick As cls_RMS_PickPutaway = clsRMS_PickPutaway.GetRMS_PickPutaway(" WHERE [RecordID] = " & typBox.ID, typConnection)
+        Dim typFilePick As cls_RMS_PickPutaway = clsRMS_PickPutaway.GetRMS_PickPutaway(" WHERE [RecordID] = " & typFile.ID, typConnection)
+        Assert.Equal(lInStorageID, typFilePick.RecStatusID)
+        Assert.True(clsRMS_PickPutaway.PickPutawayProcess(typBoxPick.ID, typUnit.ID, 1, typConnection))
+        Assert.Equal(1, clsRMS_StorageUnit.GetRMS_StorageUnit(typUnit.ID, typConnection).LockedCount)
+        Assert.True(clsRMS_PickPutaway.PickPutawayComplete(typBoxPick.ID, eRMS_PickPutawayType.Reservation, typUnit.ID, True, typConnection))
+        Assert.True(clsRMS_PickPutaway.PickPutawayCancel(typFilePick.ID, eRMS_PickPutawayType.Reservation, eRMS_PickPutawayStatus.Open, 0, False, typConnection))
+
+        Assert.Equal(clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.Picked, typConnection), clsRMS_Records.GetRMS_Records(typBox.ID, typConnection).CurStatusID)
+        Assert.Equal(lInStorageID, clsRMS_Records.GetRMS_Records(typFile.ID, typConnection).CurStatusID)
+        Assert.Equal(0L, clsRMS_Records.GetRMS_Records(typFile.ID, typConnection).ReservationID)
+        Assert.Equal(eRMS_PickPutawayStatus.Complete, clsRMS_PickPutaway.GetRMS_PickPutaway(typBoxPick.ID, typConnection).Status)
+        Assert.Equal(0, clsRMS_StorageUnit.GetRMS_StorageUnit(typUnit.ID, typConnection).LockedCount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
