@@ -75,6 +75,8 @@ CREATE TABLE [ClientPreferences] (
     [GroupNameID] INT NOT NULL,
     [FieldName] NVARCHAR(100) NOT NULL,
     [DefaultID] INT NULL,
+    [DefaultCode] NVARCHAR(100) NULL,
+    [DefaultDesc] NVARCHAR(255) NULL,
     [Hide] INT NULL,
     [Mandatory] INT NULL,
     [LastUpdated] DATETIME NULL
@@ -437,7 +439,37 @@ CREATE TABLE [PurchaseCredit] (
     [PickingSlipPrinted] INT NOT NULL DEFAULT 0,
     [DespatchDocketPrinted] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
-    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [ReceiverManFlag] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [RequestedByID] INT NOT NULL DEFAULT 0,
+    [AcceptedByID] INT NOT NULL DEFAULT 0,
+    [DespatchedByID] INT NOT NULL DEFAULT 0,
+    [AllowEarlyFlag] INT NOT NULL DEFAULT 1,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverTelephoneNo] NVARCHAR(255) NULL,
+    [ConsignmentRef] NVARCHAR(255) NULL,
+    [Instructions] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DespatchNotes] NVARCHAR(MAX) NULL,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [DeliverByDate] DATETIME NULL,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
 -- The parameters every job reads: the Yes/No list (NumField1 and Value hold YesNoType), the client
@@ -598,7 +630,17 @@ GO
 CREATE TABLE [Images] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Name] NVARCHAR(255) NULL,
-    [ImageContent] VARBINARY(MAX) NULL
+    [ImageContent] VARBINARY(MAX) NULL,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Size] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Filename] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [ReleaseTypeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL
 )
 GO
 -- Sales orders (clsSalesOrder): the header of each order; its number comes from the AUTO_NUMBER
@@ -999,7 +1041,11 @@ CREATE TABLE [TaskSchedule] (
     [RunNow] INT NOT NULL DEFAULT 0,
     [MaxRunTimeSeconds] INT NOT NULL DEFAULT 0,
     [AbortNow] INT NOT NULL DEFAULT 0,
-    [MaxInstances] INT NOT NULL DEFAULT 1
+    [MaxInstances] INT NOT NULL DEFAULT 1,
+    [DateLastRun] DATETIME NULL,
+    [DateLastRunCompleted] DATETIME NULL,
+    [DateLastRunSkipped] DATETIME NULL,
+    [RunNowRequested] DATETIME NULL
 )
 GO
 CREATE TABLE [TaskScheduleDayTime] (
@@ -1297,7 +1343,8 @@ CREATE TABLE [TMS_Consignment] (
     [LabelPrintCount] INT NOT NULL DEFAULT 0,
     [DestinationDeliveredDate] DATETIME NULL,
     [PickupAttempts] INT NOT NULL DEFAULT 0,
-    [PODID] INT NOT NULL DEFAULT 0
+    [PODID] INT NOT NULL DEFAULT 0,
+    [PODImageFilename] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [DocumentTemplate] (
@@ -1531,7 +1578,9 @@ CREATE TABLE [TMS_CNItemLine] (
     [Barcode2D] NVARCHAR(255) NULL,
     [ArticleNumber] NVARCHAR(255) NULL,
     [PODID] INT NOT NULL DEFAULT 0,
-    [ChildCNItemLineID] INT NOT NULL DEFAULT 0
+    [ChildCNItemLineID] INT NOT NULL DEFAULT 0,
+    [BarcodeImage] VARBINARY(MAX) NULL,
+    [LabelVerified] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [TMS_ConsignmentPlanning] (
@@ -1615,7 +1664,16 @@ GO
 CREATE TABLE [SMSTemplate] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [TemplateForID] INT NOT NULL DEFAULT 0,
-    [Active] INT NOT NULL DEFAULT 1
+    [Active] INT NOT NULL DEFAULT 1,
+    [TemplateName] NVARCHAR(255) NULL,
+    [Message] NVARCHAR(MAX) NULL,
+    [ReceiverTelephoneTypeID] INT NOT NULL DEFAULT 0,
+    [SMSSetupID] INT NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL
 )
 GO
 CREATE TABLE [SMSLog] (
@@ -1627,7 +1685,10 @@ CREATE TABLE [SMSLog] (
     [LastUpdated] DATETIME NULL,
     [LastUserID] INT NOT NULL DEFAULT 0,
     [CreateByID] INT NOT NULL DEFAULT 0,
-    [CreateDate] DATETIME NULL
+    [CreateDate] DATETIME NULL,
+    [DocumentID_2] INT NOT NULL DEFAULT 0,
+    [Message] NVARCHAR(MAX) NULL,
+    [ErrorMessage] NVARCHAR(MAX) NULL
 )
 GO
 -- GL journals: a header (numbered by the AUTO_NUMBER parameters PRE_JOURNAL for its folio and
@@ -1658,7 +1719,9 @@ CREATE TABLE [FMS_JournalHeader] (
     [SalePurchaseFlag] INT NOT NULL DEFAULT 0,
     [TaxInclusiveFlag] INT NOT NULL DEFAULT 0,
     [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
-    [TaxOverrideFlag] INT NOT NULL DEFAULT 0
+    [TaxOverrideFlag] INT NOT NULL DEFAULT 0,
+    [DocumentPeriodID] INT NOT NULL DEFAULT 0,
+    [ForwardDatedDocsFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_JournalDetail] (
@@ -1730,7 +1793,8 @@ CREATE TABLE [TMS_ConsignmentCost] (
     [ExtraCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [TotalCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [Forwarding_OnforwarderID] INT NOT NULL DEFAULT 0,
-    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL
+    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL,
+    [ImportOnForwardCost] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [TMS_ConsignmentContainer] (
@@ -1794,7 +1858,27 @@ CREATE TABLE [WMS_SupplierProduct] (
     [Ranking] INT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
     [MinOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [OrderMultiple] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductCode] NVARCHAR(255) NULL,
+    [ProductDescription] NVARCHAR(255) NULL,
+    [LeadTime] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FreightDetails] NVARCHAR(255) NULL,
+    [Comments] NVARCHAR(MAX) NULL,
+    [TariffCode] NVARCHAR(255) NULL,
+    [ImportDutyPct] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PurchaseFreightPct] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ApprovalStatusID] INT NOT NULL DEFAULT 0,
+    [ApprovedDate] DATETIME NULL,
+    [ReviewDate] DATETIME NULL,
+    [ApprovalNotes] NVARCHAR(MAX) NULL,
+    [DelivMo] INT NOT NULL DEFAULT 0,
+    [DelivTu] INT NOT NULL DEFAULT 0,
+    [DelivWe] INT NOT NULL DEFAULT 0,
+    [DelivTh] INT NOT NULL DEFAULT 0,
+    [DelivFr] INT NOT NULL DEFAULT 0,
+    [DelivSa] INT NOT NULL DEFAULT 0,
+    [DelivSu] INT NOT NULL DEFAULT 0,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [POSGroup] (
@@ -1857,7 +1941,8 @@ CREATE TABLE [POSAttribute] (
     [ReferenceID] INT NOT NULL,
     [ReferenceTypeID] INT NOT NULL,
     [AttributeName] NVARCHAR(255) NULL,
-    [AttributeValue] NVARCHAR(4000) NULL
+    [AttributeValue] NVARCHAR(4000) NULL,
+    [LastUpdated] DATETIME NULL
 )
 GO
 CREATE TABLE [POSDataBinding] (
@@ -2226,7 +2311,9 @@ CREATE TABLE [TMS_Manifest] (
     [UserDef1] NVARCHAR(255) NULL,
     [UserDef2] NVARCHAR(255) NULL,
     [CarrierInvoiceID] INT NOT NULL DEFAULT 0,
-    [DepartmentID] INT NOT NULL DEFAULT 0
+    [DepartmentID] INT NOT NULL DEFAULT 0,
+    [PickListPrintCount] INT NOT NULL DEFAULT 0,
+    [TotalRevenueUpdated] DATETIME NULL
 )
 GO
 CREATE TABLE [TMS_ManifestContainer] (
@@ -3097,7 +3184,8 @@ CREATE TABLE [PurchaseOrder] (
     [ExpectedCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [AllowReceiptByCarton] INT NOT NULL DEFAULT 0,
     [TotalCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
-    [ActualReceiptDate] DATETIME NULL
+    [ActualReceiptDate] DATETIME NULL,
+    [AssignedToID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Stock orders (clsStockOrder): stock a principal sends into a warehouse, each order header assigned to
@@ -3317,7 +3405,8 @@ CREATE TABLE [FMS_InvoiceHeader] (
     [NumField10] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [FlagField1] INT NOT NULL DEFAULT 0,
     [FlagField2] INT NOT NULL DEFAULT 0,
-    [FlagField3] INT NOT NULL DEFAULT 0
+    [FlagField3] INT NOT NULL DEFAULT 0,
+    [WasExported] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_InvoiceLines] (
@@ -3531,7 +3620,8 @@ CREATE TABLE [SalesOrderBatchDetail] (
     [PackageID] INT NOT NULL DEFAULT 0,
     [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [PickedFlag] INT NOT NULL DEFAULT 0,
-    [ScannedFlag] INT NOT NULL DEFAULT 0
+    [ScannedFlag] INT NOT NULL DEFAULT 0,
+    [SOHUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
 -- One row per product recently ordered, with the warehouse it was ordered from.
@@ -3768,7 +3858,7 @@ CREATE TABLE [FML_BatchCardCompletion] (
     [BatchCardID] INT NULL, [ProductID] INT NULL, [WarehouseID] INT NULL, [EstimatedQty] DECIMAL(18,4) NULL, [ActualQty] DECIMAL(18,4) NULL,
     [CompletionDate] DATETIME NULL, [GradeID] INT NULL, [IsReversed] INT NULL, [PackageDetailImportID] INT NULL, [PackageNumberID] INT NULL,
     [ProductCost] DECIMAL(18,4) NULL, [ReverseCompletionID] INT NULL, [SerialBatch] NVARCHAR(50) NULL, [ShiftID] INT NULL, [UOMID] INT NULL,
-    [UseByDate] DATETIME NULL, [WorkCentreID] INT NULL
+    [UseByDate] DATETIME NULL, [WorkCentreID] INT NULL, [MfgDate] DATETIME NULL
 )
 GO
 
@@ -3911,7 +4001,9 @@ CREATE TABLE [WMS_CustomerProduct] (
     [ProductID] INT NOT NULL DEFAULT 0,
     [ProductCode] NVARCHAR(255) NOT NULL DEFAULT '',
     [ProductDescription] NVARCHAR(255) NOT NULL DEFAULT '',
-    [Active] INT NOT NULL DEFAULT 1
+    [Active] INT NOT NULL DEFAULT 1,
+    [Comments] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL
 )
 GO
 -- Senders and receivers of goods (a line may be for one of them); only what sales order lines read.
@@ -3963,7 +4055,22 @@ CREATE TABLE [FMS_BankReconciliation_Detail] (
 GO
 CREATE TABLE [FMS_ChequeRegister] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [PresentedDate] DATETIME NULL
+    [PresentedDate] DATETIME NULL,
+    [ChequeNo] NVARCHAR(50) NULL,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [ChequeDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [StatusChangedBy] INT NOT NULL DEFAULT 0,
+    [WrittenBy] INT NOT NULL DEFAULT 0,
+    [WrittenTxnDate] DATETIME NULL,
+    [CreatedDate] DATETIME NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [ChequeRunID] INT NOT NULL DEFAULT 0,
+    [ChequeTypeID] INT NOT NULL DEFAULT 0,
+    [PromptPaymentID] INT NOT NULL DEFAULT 0,
+    [RemittanceNotPrint] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_CreditorPaymentsHeader] (
@@ -4034,7 +4141,33 @@ GO
 CREATE TABLE [FMS_PromptPayment] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [ChequeID] INT NOT NULL DEFAULT 0,
-    [ReconciliatedFlag] INT NOT NULL DEFAULT 0
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0,
+    [PaymentNo] NVARCHAR(50) NULL,
+    [PayeeName] NVARCHAR(255) NULL,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PaymentMethodID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PaymentRef] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [DoNotApplyTax] INT NOT NULL DEFAULT 0,
+    [DDEFT_BankAccountName] NVARCHAR(255) NULL,
+    [DDEFTBSB] NVARCHAR(50) NULL,
+    [DDEFTAccountNo] NVARCHAR(50) NULL,
+    [ABA_FILE_CreatedFlag] INT NOT NULL DEFAULT 0,
+    [DDEFTLodgementReference] NVARCHAR(255) NULL,
+    [TaxID] NVARCHAR(50) NULL,
+    [CompBranch] NVARCHAR(50) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DepositID] INT NOT NULL DEFAULT 0,
+    [DistributedFlag] INT NOT NULL DEFAULT 0
 )
 GO
 -- The purchase order financial statuses (NumField1 holds ePurchaseOrderFinStatus).
@@ -4216,7 +4349,13 @@ CREATE TABLE [TMS_TripPlanActLine] (
     [CompCompliesFlag] INT NOT NULL DEFAULT 1,
     [BreachTime] DATETIME NULL,
     [ReasonID] INT NOT NULL DEFAULT 0,
-    [RuleID] INT NOT NULL DEFAULT 0
+    [RuleID] INT NOT NULL DEFAULT 0,
+    [Location] NVARCHAR(255) NULL,
+    [BreakTypeID] INT NOT NULL DEFAULT 0,
+    [BreakLength] FLOAT NOT NULL DEFAULT 0,
+    [Odometer] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PreTripAnswerID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Creditor (supplier) invoices (clsCreditorInvoice): numbered by the AUTO_NUMBER CREDITOR_INVOICE (and its kin
@@ -4271,7 +4410,8 @@ CREATE TABLE [FMS_CreditorInvoice] (
     [IsNegativeGSTFree] INT NOT NULL DEFAULT 0,
     [PaymentHoldID] INT NOT NULL DEFAULT 0,
     [CurrencyID] INT NOT NULL DEFAULT 0,
-    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [WasExported] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_CreditorInvoiceDist] (
@@ -4540,39 +4680,77 @@ GO
 
 CREATE TABLE [FML_MasterBatch] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [BatchNumber] NVARCHAR(20) NULL, [Notes] NVARCHAR(MAX) NULL
+    [BatchNumber] NVARCHAR(20) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [FMWorkCentreID] INT NOT NULL DEFAULT 0,
+    [ScheduleStartDate] DATETIME NULL,
+    [ScheduleDueDate] DATETIME NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ProcedureID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [TopMostMasterBatchID] INT NOT NULL DEFAULT 0,
+    [DoNotSchedule] INT NOT NULL DEFAULT 0
 )
 GO
 -- The GL chart: a [FMS_GL_Account] joins an account ([FMS_Account], names by language in [FMS_Account_ML]);
 -- [FMS_GL_Location] the GL locations (names by language in [FMS_GL_Location_ML]).
 CREATE TABLE [FMS_GL_Location] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(255) NULL
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL,
+    [LocationGroupID] INT NOT NULL DEFAULT 0,
+    [IsChildLocation] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_GL_Location_ML] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [GL_LocationID] INT NOT NULL DEFAULT 0,
     [LanguageID] INT NOT NULL DEFAULT 0,
-    [Code] NVARCHAR(255) NULL
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [FMS_GL_Account] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [GL_AccountNo] NVARCHAR(255) NULL,
-    [AccountID] INT NOT NULL DEFAULT 0
+    [AccountID] INT NOT NULL DEFAULT 0,
+    [CostCentreID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
 )
 GO
 CREATE TABLE [FMS_Account] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [AccountName] NVARCHAR(255) NULL
+    [AccountName] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [ClassificationID] INT NOT NULL DEFAULT 0,
+    [AccountTypeID] INT NOT NULL DEFAULT 0,
+    [DebitCreditID] INT NOT NULL DEFAULT 0,
+    [IsDetailAccount] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [Position] INT NOT NULL DEFAULT 0,
+    [Level] INT NOT NULL DEFAULT 0,
+    [ParentCompanyID] INT NOT NULL DEFAULT 0,
+    [RequiresApproval] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL
 )
 GO
 CREATE TABLE [FMS_Account_ML] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [FMS_AccountID] INT NOT NULL DEFAULT 0,
     [LanguageID] INT NOT NULL DEFAULT 0,
-    [AccountName] NVARCHAR(255) NULL
+    [AccountName] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [RouteHeader] (
@@ -4582,7 +4760,9 @@ CREATE TABLE [RouteHeader] (
 GO
 CREATE TABLE [FleetLink] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [Code] NVARCHAR(255) NULL
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 1
 )
 GO
 CREATE TABLE [AuditLog] (
@@ -4850,7 +5030,8 @@ CREATE TABLE [MFG_JobCompleteLine] (
     [UserID] INT NOT NULL DEFAULT 0,
     [EmployeeID] INT NOT NULL DEFAULT 0,
     [EnteredDate] DATETIME NULL,
-    [JobID] INT NOT NULL DEFAULT 0
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [MFG_JobPartsUsed] (
@@ -4931,6 +5112,1582 @@ END
 GO
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
 -- (issue 13 writes here)
+-- Consignment credits (clsCNCredit) and their lines.
+CREATE TABLE [TMS_CNCredit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignCreditNo] NVARCHAR(255) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CreditDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(255) NULL,
+    [CreditScopeID] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [EnteredByUserID] INT NOT NULL DEFAULT 0,
+    [WhenCreated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [CustomerManAddress] INT NOT NULL DEFAULT 0,
+    [CustomerAddress] NVARCHAR(255) NULL,
+    [CustomerContactName] NVARCHAR(255) NULL,
+    [CustomerName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_CNCreditLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CNCreditID] INT NOT NULL DEFAULT 0,
+    [DebitLine] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Pickup requests (clsCNPickupRequest): a consignment's fields, kept until the pickup becomes a consignment.
+CREATE TABLE [TMS_CNPickupRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Consignment_Number] NVARCHAR(255) NULL,
+    [Consignment_Reference] NVARCHAR(255) NULL,
+    [Consignment_Date] DATETIME NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NULL,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [SenderAddressID] INT NOT NULL DEFAULT 0,
+    [SenderManAddress] INT NOT NULL DEFAULT 0,
+    [SenderName] NVARCHAR(255) NULL,
+    [SenderContactName] NVARCHAR(255) NULL,
+    [SenderTelephoneNo] NVARCHAR(255) NULL,
+    [SenderAreaID] INT NOT NULL DEFAULT 0,
+    [PickupFlag] INT NOT NULL DEFAULT 0,
+    [PickupDate] DATETIME NULL,
+    [PickupTimeFrom] DATETIME NULL,
+    [PickupTimeTo] DATETIME NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverManAddress] INT NOT NULL DEFAULT 0,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [ReceiverTelephoneNo] NVARCHAR(255) NULL,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [ActualDeliveryDate] DATETIME NULL,
+    [ActualDeliveryTime] DATETIME NULL,
+    [PhysicalStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(MAX) NULL,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [PODRequiredFlag] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(255) NULL,
+    [InsurerOfGoods] NVARCHAR(255) NULL,
+    [InsuredValue] FLOAT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPackGroupID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [OverrideSubTotal] INT NOT NULL DEFAULT 0,
+    [OrgSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [AutoPickup] INT NOT NULL DEFAULT 0,
+    [AutoDelivery] INT NOT NULL DEFAULT 0,
+    [CubicWeight] FLOAT NOT NULL DEFAULT 0,
+    [ChargeWeight] FLOAT NOT NULL DEFAULT 0,
+    [CubicOnForwardWeight] FLOAT NOT NULL DEFAULT 0,
+    [ChargeOnForwardWeight] FLOAT NOT NULL DEFAULT 0,
+    [CustomerManAddress] INT NOT NULL DEFAULT 0,
+    [CustomerName] NVARCHAR(255) NULL,
+    [CustomerAddress] NVARCHAR(255) NULL,
+    [CustomerContactName] NVARCHAR(255) NULL,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Forwarding_PreforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_OnforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_PreforwardingReference] NVARCHAR(255) NULL,
+    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL,
+    [ConsignImported] INT NOT NULL DEFAULT 0,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [SealNo] NVARCHAR(255) NULL,
+    [PrintDate] DATETIME NULL,
+    [PrintCount] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [IsDamaged] INT NOT NULL DEFAULT 0,
+    [IsShort] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNPickupRequestLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [CommodityID] INT NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletTypeID] INT NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] FLOAT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargingMethodID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeFixedAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MinChargeAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTax] FLOAT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(MAX) NULL,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPackGroupID] INT NOT NULL DEFAULT 0,
+    [DGPackTypeDesc] NVARCHAR(255) NULL,
+    [DGNumberOfPacks] INT NOT NULL DEFAULT 0,
+    [DGQty] FLOAT NOT NULL DEFAULT 0,
+    [DG_UOMID] INT NOT NULL DEFAULT 0,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [DGFreightFlag] INT NOT NULL DEFAULT 0,
+    [DGWeightValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DGWeightType] NVARCHAR(255) NULL,
+    [CommodityDetailDesc] NVARCHAR(MAX) NULL
+)
+GO
+-- Pre-deliveries and pre-delivery confirmations: bookings made with receivers before delivery.
+CREATE TABLE [TMS_CNPreDelivery] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [BookedWith] NVARCHAR(255) NULL,
+    [ConfirmationResultID] INT NOT NULL DEFAULT 0,
+    [BookinDate] DATETIME NULL,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNPreDeliveryLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [CNPreDeliveryID] INT NOT NULL DEFAULT 0,
+    [ConfirmedDeliveryDate] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [TMS_PreDeliveryConfirmation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ManifestStartDate] DATETIME NULL,
+    [ManifestFinishDate] DATETIME NULL,
+    [ConsignmentDeliveryDate] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [BookedWith] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_PreDeliveryConfirmationLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DateCreated] DATETIME NULL,
+    [ConfirmResultID] INT NOT NULL DEFAULT 0,
+    [ConfirmedDeliveryDate] DATETIME NULL,
+    [PreDeliveryConfirmationID] INT NOT NULL DEFAULT 0,
+    [ReferenceTableID] INT NOT NULL DEFAULT 0,
+    [ReferenceTableTypeID] INT NOT NULL DEFAULT 0,
+    [AttemptNumber] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Web batches of consignments and the fields the web entry screen shows.
+CREATE TABLE [TMS_CNWebBatch] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Sequence] INT NOT NULL DEFAULT 0,
+    [WebBatchNumber] NVARCHAR(255) NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByWebUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNWebBatchLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TMS_CNWebBatchID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WebConsignmentField] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [ConsignmentFieldID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Barcode scan files and their lines, consignment item barcodes, and the scan log.
+CREATE TABLE [TMS_CNBarcodeScanFile] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LocationRefTypeID] INT NOT NULL DEFAULT 0,
+    [LocationRefID] INT NOT NULL DEFAULT 0,
+    [Filename] NVARCHAR(255) NULL,
+    [DateCreated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_CNBarcodeScanFileLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CNBarcodeScanFileID] INT NOT NULL DEFAULT 0,
+    [TrackingID] INT NOT NULL DEFAULT 0,
+    [CNItemDetailID] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [Scanned] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ConsignmentScanFile] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [Filename] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_CNItemDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ConsignmentLineID] INT NOT NULL DEFAULT 0,
+    [ItemNo] INT NOT NULL DEFAULT 0,
+    [ItemType] INT NOT NULL DEFAULT 0,
+    [BarCode] NVARCHAR(255) NULL,
+    [Scanned] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [BarcodeScanLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Barcode] NVARCHAR(255) NULL,
+    [ScanDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ScanActionID] INT NOT NULL DEFAULT 0,
+    [ManifestQueueID] INT NOT NULL DEFAULT 0,
+    [DepotDockLocationID] INT NOT NULL DEFAULT 0,
+    [ScanQuantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CNItemLineID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Extra charges (fuel levy, transport-mode charges, ...) and their translations.
+CREATE TABLE [ExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [NonEditable] INT NOT NULL DEFAULT 0,
+    [ApplyFuelLevy] INT NOT NULL DEFAULT 0,
+    [ApplyToMinimum] INT NOT NULL DEFAULT 0,
+    [PricingCodePID] INT NOT NULL DEFAULT 0,
+    [UseCostCentreFlag] INT NOT NULL DEFAULT 0,
+    [ManualServiceFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ExtraCharge_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- A consignment's reattempts, number register, import exceptions, BCTI remittances, change log, cost uploads,
+-- pallets, photos, invoice documents, proofs of delivery and pickup.
+CREATE TABLE [TMS_CNReattempts] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ReattemptOption] INT NOT NULL DEFAULT 0,
+    [ReattemptDate] NVARCHAR(255) NULL,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ChargeAmount] FLOAT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNRegister] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentNumber] NVARCHAR(255) NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CNImportExceptions] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [RawDataLine] NVARCHAR(255) NULL,
+    [ErrorMessage] NVARCHAR(255) NULL,
+    [FileName] NVARCHAR(255) NULL,
+    [LogWhen] DATETIME NULL,
+    [ConsignmentImportExceptionTypeID] INT NOT NULL DEFAULT 0,
+    [IsExceptionCleared] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentBCTI] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Reconciled] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [BCTI_Reference] NVARCHAR(255) NULL,
+    [BCTI_ProposedAmt] FLOAT NOT NULL DEFAULT 0,
+    [BCTI_PaymentAmt] FLOAT NOT NULL DEFAULT 0,
+    [BCTI_InvoiceNo] NVARCHAR(255) NULL,
+    [BCTI_InvoiceDate] DATETIME NULL,
+    [BCTI_FileDate] DATETIME NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ConsignCreditID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentChangeLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [DateSent] DATETIME NULL,
+    [NotSent] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ConsignmentStatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentCostUpload] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SubcontractorCode] NVARCHAR(255) NULL,
+    [InvoiceNo] NVARCHAR(255) NULL,
+    [Charges] FLOAT NOT NULL DEFAULT 0,
+    [UploadDateTime] DATETIME NULL,
+    [ConsignmentNo] NVARCHAR(255) NULL,
+    [Reversed] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentPallet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [PalletCompanyID] INT NOT NULL DEFAULT 0,
+    [QtyIn] FLOAT NOT NULL DEFAULT 0,
+    [QtyOut] FLOAT NOT NULL DEFAULT 0,
+    [PalletTransferNo] NVARCHAR(255) NULL,
+    [QtyExchange] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentPhotos] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [EventTypeID] INT NOT NULL DEFAULT 0,
+    [FileName] NVARCHAR(255) NULL,
+    [Latitude] FLOAT NOT NULL DEFAULT 0,
+    [Longitude] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [PDAUID] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [ConsignmentInvoiceDocument] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Reference] NVARCHAR(255) NULL,
+    [Filename] NVARCHAR(255) NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [FolderName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_GPSConsignment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GPSConsignmentID] NVARCHAR(255) NULL,
+    [GPSUnitID] NVARCHAR(255) NULL,
+    [GPSJobFound] INT NOT NULL DEFAULT 0,
+    [GPSStatus] NVARCHAR(255) NULL,
+    [GPSText] NVARCHAR(255) NULL,
+    [GPSDateTime] DATETIME NULL,
+    [ICSJobFound] INT NOT NULL DEFAULT 0,
+    [ICSTrackingID] INT NOT NULL DEFAULT 0,
+    [ICSConsignmentID] INT NOT NULL DEFAULT 0,
+    [ICSManifestID] INT NOT NULL DEFAULT 0,
+    [ICSChangedDate] DATETIME NULL,
+    [ICSGPSRequest] NVARCHAR(255) NULL,
+    [ICSGPSRequestDate] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [GPSFleetID] INT NOT NULL DEFAULT 0,
+    [ICSFleetID] INT NOT NULL DEFAULT 0,
+    [ICSUnitID] NVARCHAR(255) NULL,
+    [ICSOrderPosition] INT NOT NULL DEFAULT 0,
+    [GPSOrderPosition] INT NOT NULL DEFAULT 0,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [ICSGPSSystemID] INT NOT NULL DEFAULT 0,
+    [GPSVehicle] NVARCHAR(255) NULL,
+    [GPSDriver] NVARCHAR(255) NULL,
+    [GPSStartTime] DATETIME NULL,
+    [GPSPickUpTime] DATETIME NULL,
+    [GPSCompleteTime] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_POD] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [DateSigned] DATETIME NULL,
+    [ReceivedBy] NVARCHAR(255) NULL,
+    [ConditionID] INT NOT NULL DEFAULT 0,
+    [ConditionNote] NVARCHAR(255) NULL,
+    [Latitude] FLOAT NOT NULL DEFAULT 0,
+    [Longitude] FLOAT NOT NULL DEFAULT 0,
+    [DateArrived] DATETIME NULL,
+    [SignatureImage] VARBINARY(MAX) NULL,
+    [ManifestID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_POP] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [Signature] VARBINARY(MAX) NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ReasonNote] NVARCHAR(255) NULL,
+    [Lat] FLOAT NOT NULL DEFAULT 0,
+    [Long] FLOAT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [DateTime] DATETIME NULL,
+    [DateArrived] DATETIME NULL,
+    [ProcessedDatetime] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_POP_CNItemLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POPID] INT NOT NULL DEFAULT 0,
+    [ProcessedDateTime] DATETIME NULL,
+    [CNItemLineID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ReasonNote] NVARCHAR(255) NULL,
+    [ManifestLineID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Who pays, and which depot serves: commodity debtors, default debtors, sender/receiver depots, area-to-area customers,
+-- dangerous goods pairs that may not travel together, and the delivery cycle.
+CREATE TABLE [TMS_CommodityDebtor] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CommodityID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [AllowUse] INT NOT NULL DEFAULT 0,
+    [BlockUse] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_DefaultDebtor] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReciprocalFlag] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SenderReceiverDepot] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [AreaID] INT NOT NULL DEFAULT 0,
+    [Distance] FLOAT NOT NULL DEFAULT 0,
+    [IsDefault] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [AreaToAreaCustomer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [AreaToAreaID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_DGMatrix] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DGClassID1] INT NOT NULL DEFAULT 0,
+    [DGClassID2] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber1] NVARCHAR(255) NULL,
+    [DGUNIDNumber2] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_DelivCycleSetup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StartDate] DATETIME NULL,
+    [NumCycleWeeks] INT NOT NULL DEFAULT 0,
+    [Monday_Valid] INT NOT NULL DEFAULT 0,
+    [Tuesday_Valid] INT NOT NULL DEFAULT 0,
+    [Wednesday_Valid] INT NOT NULL DEFAULT 0,
+    [Thursday_Valid] INT NOT NULL DEFAULT 0,
+    [Friday_valid] INT NOT NULL DEFAULT 0,
+    [Saturday_valid] INT NOT NULL DEFAULT 0,
+    [Sunday_valid] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Consignment templates: a consignment's columns with the days and dates it is made on.
+CREATE TABLE [TMS_ConsignmentTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Consignment_Number] NVARCHAR(255) NULL,
+    [Consignment_Reference] NVARCHAR(255) NULL,
+    [Consignment_Date] DATETIME NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [SenderManAddress] INT NOT NULL DEFAULT 0,
+    [SenderAddressID] INT NOT NULL DEFAULT 0,
+    [SenderName] NVARCHAR(255) NULL,
+    [SenderContactName] NVARCHAR(255) NULL,
+    [SenderTelephoneNo] NVARCHAR(255) NULL,
+    [SenderAreaID] INT NOT NULL DEFAULT 0,
+    [PickupFlag] INT NOT NULL DEFAULT 0,
+    [PickupDate] DATETIME NULL,
+    [PickupTimeFrom] DATETIME NULL,
+    [PickupTimeTo] DATETIME NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverManAddress] INT NOT NULL DEFAULT 0,
+    [ReceiverAddressID] INT NOT NULL DEFAULT 0,
+    [ReceiverName] NVARCHAR(255) NULL,
+    [ReceiverContactName] NVARCHAR(255) NULL,
+    [ReceiverTelephoneNo] NVARCHAR(255) NULL,
+    [ReceiverAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [ActualDeliveryDate] DATETIME NULL,
+    [ActualDeliveryTime] DATETIME NULL,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [PhysicalStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [PODRequiredFlag] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPAckGroupID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OrgSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OverrideSubTotal] INT NOT NULL DEFAULT 0,
+    [ExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(255) NULL,
+    [Forwarding_PreforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_OnforwarderID] INT NOT NULL DEFAULT 0,
+    [Forwarding_PreforwardingReference] NVARCHAR(255) NULL,
+    [Forwarding_OnforwardingReference] NVARCHAR(255) NULL,
+    [InsurerOfGoods] NVARCHAR(255) NULL,
+    [InsuredValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [AutoPickup] INT NOT NULL DEFAULT 0,
+    [AutoDelivery] INT NOT NULL DEFAULT 0,
+    [CubicWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CubicOnForwardWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeOnForwardWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CustomerManAddress] INT NOT NULL DEFAULT 0,
+    [CustomerAddress] NVARCHAR(255) NULL,
+    [CustomerContactName] NVARCHAR(255) NULL,
+    [CustomerName] NVARCHAR(255) NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [CNQuoteID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ConsignImported] INT NOT NULL DEFAULT 0,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [Pickup_Monday] INT NOT NULL DEFAULT 0,
+    [Pickup_Tuesday] INT NOT NULL DEFAULT 0,
+    [Pickup_Wednesday] INT NOT NULL DEFAULT 0,
+    [Pickup_Thursday] INT NOT NULL DEFAULT 0,
+    [Pickup_Friday] INT NOT NULL DEFAULT 0,
+    [Pickup_Saturday] INT NOT NULL DEFAULT 0,
+    [Pickup_Sunday] INT NOT NULL DEFAULT 0,
+    [AutoCreate] INT NOT NULL DEFAULT 0,
+    [AutoCreate_StartDate] DATETIME NULL,
+    [AutoCreate_EndDate] DATETIME NULL,
+    [AutoCreate_DaysPriorToPickup] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [PickupDepotID] INT NOT NULL DEFAULT 0,
+    [DeliveryDepotID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentTemplateLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [Reference] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [CommodityID] INT NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletTypeID] INT NOT NULL DEFAULT 0,
+    [PalletSpaces] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargingMethodID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeFixedAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [MinChargeAmt] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGSubClassID] INT NOT NULL DEFAULT 0,
+    [DGUNIDNumber] NVARCHAR(255) NULL,
+    [DGShippingDesc] NVARCHAR(255) NULL,
+    [DGPackGroupID] INT NOT NULL DEFAULT 0,
+    [DGPackTypeDesc] NVARCHAR(255) NULL,
+    [DGNumberOfPacks] INT NOT NULL DEFAULT 0,
+    [DGQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DG_UOMID] INT NOT NULL DEFAULT 0,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [DGFreightFlag] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ConsignmentTemplateExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Priority] INT NULL,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [FixedAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [Override] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [AutoPopulated] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedByContext] INT NOT NULL DEFAULT 0,
+    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Containers and where each one is.
+CREATE TABLE [TMS_Container] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ContainerTypeID] INT NOT NULL DEFAULT 0,
+    [ContainerNo] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ContainerTracking] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ArrivedDate] DATETIME NULL
+)
+GO
+-- Manifest activities, consignment costs per manifest, reasons lines were not delivered, the extra costs a
+-- manifest carries, and the queue of device requests on manifests.
+CREATE TABLE [TMS_ManifestActivity] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [DurationDay] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DurationHour] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DurationMinute] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestConsignmentCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [Cost] FLOAT NOT NULL DEFAULT 0,
+    [Override] INT NOT NULL DEFAULT 0,
+    [ManifestRevenue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_ManifestLineNotDeliveredReason] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestLineID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [ReasonNote] NVARCHAR(255) NULL,
+    [CreatedDateTime] DATETIME NULL,
+    [CreatedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ExtraCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [NonEditable] INT NOT NULL DEFAULT 0,
+    [DefaultUOMID] INT NOT NULL DEFAULT 0,
+    [PricingCodeID] INT NOT NULL DEFAULT 0,
+    [ApplyFuelLevy] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ExtraCost_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TMS_ExtraCostID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PDA_ManifestQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [UpdateType] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [WhenQueued] DATETIME NULL,
+    [Processed] INT NOT NULL DEFAULT 0
+)
+GO
+-- Manifest templates (clsTMS_ManifestTemplate): a manifest's columns with the days it runs on, its fleet and runs.
+CREATE TABLE [TMS_ManifestTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [LastAutoCreated] DATETIME NULL,
+    [ManifestNumber] NVARCHAR(255) NULL,
+    [DateEntered] DATETIME NULL,
+    [FromDepotID] INT NOT NULL DEFAULT 0,
+    [ToDepotID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EstStartDateTime] DATETIME NULL,
+    [EstFinishDateTime] DATETIME NULL,
+    [ActStartDateTime] DATETIME NULL,
+    [ActFinishDateTime] DATETIME NULL,
+    [StartOdometer] INT NOT NULL DEFAULT 0,
+    [FinishOdometer] INT NOT NULL DEFAULT 0,
+    [RouteCodeID] INT NOT NULL DEFAULT 0,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [LoadTypeID] INT NOT NULL DEFAULT 0,
+    [LoadedBy] NVARCHAR(255) NULL,
+    [SealNumber] NVARCHAR(255) NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [TruckID] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [SubcontractorRegNo] NVARCHAR(255) NULL,
+    [SubcontractorInvoiceRef] NVARCHAR(255) NULL,
+    [SubcontractorCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [Vessel] NVARCHAR(255) NULL,
+    [CarrierInvoiceRef] NVARCHAR(255) NULL,
+    [CarrierCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Note] NVARCHAR(255) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [ManifestKilometres] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ManifestHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [FromLocationType] INT NOT NULL DEFAULT 0,
+    [ToLocationType] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [OverrideCarrierCost] INT NOT NULL DEFAULT 0,
+    [OverrideSubCost] INT NOT NULL DEFAULT 0,
+    [TotalCosts] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CarrierInvoiceID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Pickup_Monday] INT NOT NULL DEFAULT 0,
+    [Pickup_Tuesday] INT NOT NULL DEFAULT 0,
+    [Pickup_Wednesday] INT NOT NULL DEFAULT 0,
+    [Pickup_Thursday] INT NOT NULL DEFAULT 0,
+    [Pickup_Friday] INT NOT NULL DEFAULT 0,
+    [Pickup_Saturday] INT NOT NULL DEFAULT 0,
+    [Pickup_Sunday] INT NOT NULL DEFAULT 0,
+    [AutoCreate] INT NOT NULL DEFAULT 0,
+    [AutoCreate_StartDate] DATETIME NULL,
+    [AutoCreate_EndDate] DATETIME NULL,
+    [AutoCreate_DaysPriorToPickup] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_ManifestFleetTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Cubic] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Items] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Pallets] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PalletSpaces] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Consignments] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_ManifestDeliveryRunTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Delivery runs: a depot's runs, the postcodes and suburbs each serves, and the days it leaves.
+CREATE TABLE [DeliveryRun] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DoNotScheduleFlag] INT NOT NULL DEFAULT 0,
+    [AutoManifestTimeFrom] DATETIME NULL,
+    [AutoManifestTimeTo] DATETIME NULL,
+    [CutOffTime] DATETIME NULL,
+    [NextDayCutOffFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DeliveryRun_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL
+)
+GO
+CREATE TABLE [DeliveryRunPostCode] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [PostCode] NVARCHAR(255) NULL,
+    [Suburb] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [DeliveryRunDay] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [OffsetDays] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL
+)
+GO
+-- Driver payments: one-off payments, and payment sheets with their detail lines.
+CREATE TABLE [TMS_DriverPayment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PaymentNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [RunsheetID] INT NOT NULL DEFAULT 0,
+    [OperatingDepotID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [Amount] FLOAT NOT NULL DEFAULT 0,
+    [Remarks] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_DriverPaymtHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [PaymentNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [HourlyRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TotalDeliveryHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalPickupHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalDeliveryCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalPickupCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [Printed] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_DriverPaymtDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkingDate] DATETIME NULL,
+    [HourlyRate] FLOAT NOT NULL DEFAULT 0,
+    [WorkingHours] FLOAT NOT NULL DEFAULT 0,
+    [LineNotes] NVARCHAR(255) NULL,
+    [LineTotalCost] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [Override] INT NOT NULL DEFAULT 0,
+    [DriverPaymtHeaderID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Subcontractors, their payments, invoice uploads and zones (postcodes they serve).
+CREATE TABLE [TMS_Subcontractor] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LabelPrinterName] NVARCHAR(255) NULL,
+    [DoNotAutoPrintLabels] INT NOT NULL DEFAULT 0,
+    [ConsignmentLabelFormatID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [AdminFeePercentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Licence] NVARCHAR(255) NULL,
+    [ExpiryDate] DATETIME NULL,
+    [VehicleMake] NVARCHAR(255) NULL,
+    [VehicleModel] NVARCHAR(255) NULL,
+    [VehicleYear] NVARCHAR(255) NULL,
+    [VehicleRegistration] NVARCHAR(255) NULL,
+    [VehicleRadioSerialNo] NVARCHAR(255) NULL,
+    [VehicleCom] NVARCHAR(255) NULL,
+    [Incorporated] INT NOT NULL DEFAULT 0,
+    [CostCalculationMethodPID] INT NOT NULL DEFAULT 0,
+    [WebAddress] NVARCHAR(255) NULL,
+    [RequiresFreightDimensions] INT NOT NULL DEFAULT 0,
+    [ConnotePrefix] NVARCHAR(255) NULL,
+    [ConnoteNumberLength] INT NOT NULL DEFAULT 0,
+    [ConnoteNumberStartAt] INT NOT NULL DEFAULT 0,
+    [RequiresPackageWeight] INT NOT NULL DEFAULT 0,
+    [ServiceCodeID] INT NOT NULL DEFAULT 0,
+    [PostagePaid] INT NOT NULL DEFAULT 0,
+    [ImportConsignmentCost] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SubcontractorPaymentHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [PaymentNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [HourlyRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TotalDeliveryHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalPickupHours] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalDeliveryCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalPickupCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [Printed] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SubcontractorPaymentDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkingDate] DATETIME NULL,
+    [HourlyRate] FLOAT NOT NULL DEFAULT 0,
+    [WorkingHours] FLOAT NOT NULL DEFAULT 0,
+    [LineNotes] NVARCHAR(255) NULL,
+    [LineTotalCost] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [Override] INT NOT NULL DEFAULT 0,
+    [SubcontractorPaymentHeaderID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_SubcontractorInvoiceUpload] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SubcontractorCode] NVARCHAR(255) NULL,
+    [ConsignmentNo] NVARCHAR(255) NULL,
+    [InvoiceNo] NVARCHAR(255) NULL,
+    [Charges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UploadDateTime] DATETIME NULL,
+    [ManifestNo] NVARCHAR(255) NULL,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [Reversed] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_SubcontractorZone] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TransitDays] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_SubcontractorZoneLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SubcontractorZoneID] INT NOT NULL DEFAULT 0,
+    [PostCodeID] INT NOT NULL DEFAULT 0,
+    [DepotCode] NVARCHAR(255) NULL
+)
+GO
+-- Fleet: linked fleet units, fuel transactions, items for attention, tyre types and repairs.
+CREATE TABLE [FleetLinkLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [FleetLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_FuelTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TransDate] DATETIME NULL,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [DistanceTravelled] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [TransNumber] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [PaymentTypeID] INT NOT NULL DEFAULT 0,
+    [AccountCardID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [LocationDesc] NVARCHAR(255) NULL,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [RefNumber] NVARCHAR(255) NULL,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ManifestJobType] INT NOT NULL DEFAULT 0,
+    [IndicatedOdomKms] INT NOT NULL DEFAULT 0,
+    [ActualOdomKms] INT NOT NULL DEFAULT 0,
+    [FuelTypeID] INT NOT NULL DEFAULT 0,
+    [Litres] FLOAT NOT NULL DEFAULT 0,
+    [Price] FLOAT NOT NULL DEFAULT 0,
+    [Discount] FLOAT NOT NULL DEFAULT 0,
+    [Rebate] FLOAT NOT NULL DEFAULT 0,
+    [TransFee] FLOAT NOT NULL DEFAULT 0,
+    [TotalPrice] FLOAT NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(MAX) NULL,
+    [Validated] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_ItemForAttention] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [RequiredDate] DATETIME NULL,
+    [CompletedDate] DATETIME NULL,
+    [ItemDesc] NVARCHAR(255) NULL,
+    [ItemDetail] NVARCHAR(255) NULL,
+    [PriorityID] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_TyreType] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProposedRetreadKMs] INT NOT NULL DEFAULT 0,
+    [ProposedNewKMs] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ManufacturerID] INT NOT NULL DEFAULT 0,
+    [TyreSize] NVARCHAR(255) NULL,
+    [Width] NVARCHAR(255) NULL,
+    [RimSize] NVARCHAR(255) NULL,
+    [Ply] INT NOT NULL DEFAULT 0,
+    [Specifications] NVARCHAR(255) NULL,
+    [MaxLoad] NVARCHAR(255) NULL,
+    [TreadDepthNew] INT NOT NULL DEFAULT 0,
+    [TreadDepthRenew] INT NOT NULL DEFAULT 0,
+    [TreadPattern] NVARCHAR(255) NULL,
+    [Cost] FLOAT NOT NULL DEFAULT 0,
+    [RecPressure] INT NOT NULL DEFAULT 0,
+    [RecNumRetreads] INT NOT NULL DEFAULT 0,
+    [RotationInterval] INT NOT NULL DEFAULT 0,
+    [ProposedCaseKMs] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [TMS_TyreRepairs] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RepairNo] NVARCHAR(255) NULL,
+    [RepairType] INT NOT NULL DEFAULT 0,
+    [TyreID] INT NOT NULL DEFAULT 0,
+    [DepotID] INT NOT NULL DEFAULT 0,
+    [RepairDate] DATETIME NULL,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedDate] DATETIME NULL,
+    [EnteredBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [Repairer] NVARCHAR(255) NULL,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [RepairCost] FLOAT NOT NULL DEFAULT 0,
+    [OtherCost] FLOAT NOT NULL DEFAULT 0,
+    [CaseKms] FLOAT NOT NULL DEFAULT 0,
+    [RetreadKms] FLOAT NOT NULL DEFAULT 0,
+    [RetreadCount] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Fatigue: night hours, the regulator's rules and the company's own, trip plans and their planned lines.
+CREATE TABLE [TMS_FatigueSetup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StartNightWorkHour] DATETIME NULL,
+    [FinishNightWorkHour] DATETIME NULL,
+    [StartNightRestHour] DATETIME NULL,
+    [FinishNightRestHour] DATETIME NULL,
+    [LongHoursBaseFigure] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [TimeBeforeRest] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_FatigueRule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LastUpdated] DATETIME NULL,
+    [RuleNo] NVARCHAR(255) NULL,
+    [TimePeriod] FLOAT NOT NULL DEFAULT 0,
+    [MaxWork] FLOAT NOT NULL DEFAULT 0,
+    [MaxLongHours] FLOAT NOT NULL DEFAULT 0,
+    [MinTotalRest] FLOAT NOT NULL DEFAULT 0,
+    [MinRestBlockLength] FLOAT NOT NULL DEFAULT 0,
+    [NightRestFlag] INT NOT NULL DEFAULT 0,
+    [MinConsecutiveDays] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [FatigueSchemeID] INT NOT NULL DEFAULT 0,
+    [HoursBeforeFirst] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_CompanyFatigueRule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RuleNo] NVARCHAR(255) NULL,
+    [TimePeriod] FLOAT NOT NULL DEFAULT 0,
+    [MaxWork] FLOAT NOT NULL DEFAULT 0,
+    [MaxLongHours] FLOAT NOT NULL DEFAULT 0,
+    [MinTotalRest] FLOAT NOT NULL DEFAULT 0,
+    [MinRestBlockLength] FLOAT NOT NULL DEFAULT 0,
+    [NightRestFlag] INT NOT NULL DEFAULT 0,
+    [MinConsecutiveDays] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [FatigueSchemeID] INT NOT NULL DEFAULT 0,
+    [HoursBeforeFirst] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_TripPlan] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [TripPlanNo] NVARCHAR(255) NULL,
+    [FromManifestID] INT NOT NULL DEFAULT 0,
+    [ToManifestID] INT NOT NULL DEFAULT 0,
+    [FromDepotID] INT NOT NULL DEFAULT 0,
+    [ToDepotID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [CasualName] NVARCHAR(255) NULL,
+    [CasualApprovedFlag] INT NOT NULL DEFAULT 0,
+    [RouteCodeID] INT NOT NULL DEFAULT 0,
+    [TotalKM] INT NOT NULL DEFAULT 0,
+    [EstDrivingTime] FLOAT NOT NULL DEFAULT 0,
+    [EstOtherTime] FLOAT NOT NULL DEFAULT 0,
+    [EstTotalTripTime] FLOAT NOT NULL DEFAULT 0,
+    [UseBFMFlag] INT NOT NULL DEFAULT 0,
+    [TimeZoneID] INT NOT NULL DEFAULT 0,
+    [EstStartDateTime] DATETIME NULL,
+    [EstFinishDateTime] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PrintedFlag] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [PlanBreachFlag] INT NOT NULL DEFAULT 0,
+    [PlanCompBreachFlag] INT NOT NULL DEFAULT 0,
+    [ActualBreachFlag] INT NOT NULL DEFAULT 0,
+    [ActualCompBreachFlag] INT NOT NULL DEFAULT 0,
+    [FleetRego] NVARCHAR(255) NULL,
+    [FleetSleeperFlag] INT NOT NULL DEFAULT 0,
+    [MedLicenceOverrideFlag] INT NOT NULL DEFAULT 0,
+    [OverrideUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_TripPlanEstLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TripPlanID] INT NOT NULL DEFAULT 0,
+    [LineTime] DATETIME NULL,
+    [CompCompliesFlag] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [CompliesFlag] INT NOT NULL DEFAULT 0,
+    [RuleID] INT NOT NULL DEFAULT 0,
+    [BreakLength] FLOAT NOT NULL DEFAULT 0,
+    [Location] NVARCHAR(255) NULL,
+    [BreakTypeID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [BreachTime] DATETIME NULL
+)
+GO
+-- Question sets drivers answer on devices, and the answers.
+CREATE TABLE [TMS_Question] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Question] NVARCHAR(255) NULL,
+    [ExpectedAnswer] NVARCHAR(255) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [AnswerRequiredFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectPrompt] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TMS_QuestionSet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_QuestionSetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_QAAnswer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [Latitude] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Longitude] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [FleetID] INT NOT NULL DEFAULT 0,
+    [TripPlanID] INT NOT NULL DEFAULT 0,
+    [AnswerTime] DATETIME NULL,
+    [SignatureImage] VARBINARY(MAX) NULL,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TMS_QAAnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QAAnswerID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineNo] INT NOT NULL DEFAULT 0,
+    [SpawnedFromQuestionID] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [Question] NVARCHAR(255) NULL,
+    [AnswerType] INT NOT NULL DEFAULT 0,
+    [AnswerText] NVARCHAR(255) NULL,
+    [AnswerNumber] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_TSTimeCardUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL,
+    [TimeCardsUpdatedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_TSTimeCardUpdateDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_TSTimeCardUpdateID] INT NOT NULL DEFAULT 0,
+    [MFG_TimeCardID] INT NOT NULL DEFAULT 0,
+    [HoursAdded] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Trigger queues: consignment and manifest line changes waiting to be sent on.
+CREATE TABLE [TriggerQueue_Consignment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TriggerQueueID] INT NOT NULL DEFAULT 0,
+    [CompletedFlag] INT NOT NULL DEFAULT 0,
+    [CompletedDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [TriggerQueue_ManifestLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TriggerQueueID] INT NOT NULL DEFAULT 0,
+    [ManifestLineID] INT NOT NULL DEFAULT 0,
+    [CompletedFlag] INT NOT NULL DEFAULT 0,
+    [CompletedDateTime] DATETIME NULL,
+    [ConsolidationGUID] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TriggerQueue_ManifestLines_Consolidated] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [ManifestType] INT NOT NULL DEFAULT 0,
+    [ItemsAffected] NVARCHAR(255) NULL,
+    [NewStatusID] INT NOT NULL DEFAULT 0,
+    [StatusChangedDateTime] DATETIME NULL,
+    [CompletedFlag] INT NOT NULL DEFAULT 0,
+    [CompletedDateTime] DATETIME NULL,
+    [ConsolidationGUID] NVARCHAR(255) NULL,
+    [NewStatus] INT NOT NULL DEFAULT 0
+)
+GO
+-- WELNEVIK registers: files of consignments sent, with their detail lines.
+CREATE TABLE [WELNEVIKRegisterHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WELNEVIK_File] NVARCHAR(255) NULL,
+    [WELNEVIK_Filename] NVARCHAR(255) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [RegisterNo] NVARCHAR(255) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [DateFrom] DATETIME NULL,
+    [DateTo] DATETIME NULL,
+    [TotalAmount] FLOAT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [WELNEVIKRegisterDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WELNEVIKRegisterHeaderID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The report designer (DWZ): builders with their views and fields, reports with columns and criteria, forms and overrides, views.
+CREATE TABLE [DWZ_Builder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [UseManualSQLString] INT NOT NULL DEFAULT 0,
+    [ManualSQLString] NVARCHAR(MAX) NULL,
+    [dxFilterString] NVARCHAR(MAX) NULL,
+    [sqlFilterString] NVARCHAR(MAX) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Builder_View] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [DWZBuilderID] INT NOT NULL DEFAULT 0,
+    [ViewAlias] NVARCHAR(255) NULL,
+    [ViewOrder] INT NOT NULL DEFAULT 0,
+    [JoinType] INT NOT NULL DEFAULT 0,
+    [JoinToViewID] INT NOT NULL DEFAULT 0,
+    [JoinToField] NVARCHAR(255) NULL,
+    [JoinFromField] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [DWZ_Builder_Field] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DWZBuilderID] INT NOT NULL DEFAULT 0,
+    [DWZBuilderViewID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [FieldAlias] NVARCHAR(255) NULL,
+    [IncludeInSearch] INT NOT NULL DEFAULT 0,
+    [AdvancedSearchType] INT NOT NULL DEFAULT 0,
+    [TotalPerPage] INT NOT NULL DEFAULT 0,
+    [DefaultSearch] INT NOT NULL DEFAULT 0,
+    [SupressInReport] INT NOT NULL DEFAULT 0,
+    [FieldOrder] INT NOT NULL DEFAULT 0,
+    [SortBy] INT NOT NULL DEFAULT 0,
+    [SortAscending] INT NOT NULL DEFAULT 0,
+    [SortOrder] INT NOT NULL DEFAULT 0,
+    [Width] INT NOT NULL DEFAULT 0,
+    [SqlDataType] INT NOT NULL DEFAULT 0,
+    [IsVirtual] INT NOT NULL DEFAULT 0,
+    [VirtualString] NVARCHAR(255) NULL,
+    [DisplayFormat] NVARCHAR(255) NULL,
+    [TotalFunction] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Report] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DWZBuilderID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [OperatorType] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [ExportHTML] INT NOT NULL DEFAULT 0,
+    [ExportPDF] INT NOT NULL DEFAULT 0,
+    [ExportTXT] INT NOT NULL DEFAULT 0,
+    [ExportXLSX] INT NOT NULL DEFAULT 0,
+    [ExportFilePath] NVARCHAR(255) NULL,
+    [ExportFileName] NVARCHAR(255) NULL,
+    [ExportTXTFieldSeperator] NVARCHAR(255) NULL,
+    [ExportFileExtension] NVARCHAR(255) NULL,
+    [ExportTXTFileIncludesHeaders] INT NOT NULL DEFAULT 0,
+    [AutoRowHeight] INT NOT NULL DEFAULT 0,
+    [FitColumnsToWindow] INT NOT NULL DEFAULT 0,
+    [ShowGroupFooters] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Report_Column] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DWZReportID] INT NOT NULL DEFAULT 0,
+    [ColumnName] NVARCHAR(255) NULL,
+    [AbsoluteIndex] INT NOT NULL DEFAULT 0,
+    [VisibleIndex] INT NOT NULL DEFAULT 0,
+    [ColumnTypeName] NVARCHAR(255) NULL,
+    [FormatString] NVARCHAR(255) NULL,
+    [GroupIndex] INT NOT NULL DEFAULT 0,
+    [HeaderDisplayFormat] NVARCHAR(255) NULL,
+    [HeaderSummaryType] INT NOT NULL DEFAULT 0,
+    [HeaderFormat] NVARCHAR(255) NULL,
+    [FooterName] NVARCHAR(255) NULL,
+    [FooterSummaryType] INT NOT NULL DEFAULT 0,
+    [FooterFormat] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [ColumnWidth] INT NOT NULL DEFAULT 0,
+    [ColumnSummaryType] INT NOT NULL DEFAULT 0,
+    [ColumnSummaryFormat] NVARCHAR(255) NULL,
+    [Sortorder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Report_Criteria] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DWZReportID] INT NOT NULL DEFAULT 0,
+    [IsMainCriteria] INT NOT NULL DEFAULT 0,
+    [FieldAlias] NVARCHAR(255) NULL,
+    [SearchTypeEnum] INT NOT NULL DEFAULT 0,
+    [SearchString] NVARCHAR(255) NULL,
+    [RangeFrom] NVARCHAR(255) NULL,
+    [RangeTo] NVARCHAR(255) NULL,
+    [UseFromDate] INT NOT NULL DEFAULT 0,
+    [DateFrom] DATETIME NULL,
+    [UseToDate] INT NOT NULL DEFAULT 0,
+    [DateTo] DATETIME NULL,
+    [SqlDataType] INT NOT NULL DEFAULT 0,
+    [AdvancedSearchType] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_Form] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReportItemID] INT NOT NULL DEFAULT 0,
+    [DWZBuilderID] INT NOT NULL DEFAULT 0,
+    [DWZReportID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [DataSourceTypeID] INT NOT NULL DEFAULT 0,
+    [DataSourceName] NVARCHAR(255) NULL,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DesignFilterString] NVARCHAR(MAX) NULL,
+    [DesignPreviewRows] INT NOT NULL DEFAULT 0,
+    [NextFormID] INT NOT NULL DEFAULT 0,
+    [ReportLayout] VARBINARY(MAX) NULL
+)
+GO
+CREATE TABLE [DWZ_FormsOverride] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReportItemID] INT NOT NULL DEFAULT 0,
+    [OverrideID] INT NOT NULL DEFAULT 0,
+    [RefTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [DWZFormID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DWZ_View] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SQL_Statement] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [DateEntered] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_BankAccount_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BSBNo] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
 -- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====
 -- Warehouse assets (AMS): asset products and their text by language, assets, sub-assets, asset transactions and depreciation.
 CREATE TABLE [AMS_Product] (
@@ -6512,10 +8269,3896 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
 GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
+-- Aged trial balances (clsDebtorTransaction.GetAgeings and GetAgeingsFull, clsCreditorTransaction.GetAgeings): each
+-- document's amount outstanding at the end of period %Current%, in the bucket of the GL period it was first posted in
+-- (%30Days% to %120Days% are the periods 1 to 4 months back); the caller appends the WHERE on the account.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Notes]) VALUES ('frmDebtorATBListing', 'SELECT [DbtrAgedBalance].[DebtorID], [DbtrAgedBalance].[Balance], [DbtrAgedBalance].[Current], [DbtrAgedBalance].[30Days], [DbtrAgedBalance].[60Days], [DbtrAgedBalance].[90Days], [DbtrAgedBalance].[120Days], [Debtor].[ParentID] FROM (SELECT [Txn].[DebtorID], SUM([Txn].[TransactionAmount]) AS [Balance], SUM(CASE WHEN [Doc].[DocPeriod] > ''%30Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [Current], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%30Days%'' AND [Doc].[DocPeriod] > ''%60Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [30Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%60Days%'' AND [Doc].[DocPeriod] > ''%90Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [60Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%90Days%'' AND [Doc].[DocPeriod] > ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [90Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [120Days] FROM [FMS_DebtorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN (SELECT [T].[DocumentTypeID], [T].[DocumentReferenceID], MIN([P].[GLPeriod]) AS [DocPeriod] FROM [FMS_DebtorTransaction] AS [T] INNER JOIN [FMS_GL_Calendar] AS [P] ON [P].[ID] = [T].[GLPeriodID] GROUP BY [T].[DocumentTypeID], [T].[DocumentReferenceID]) AS [Doc] ON [Doc].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [Doc].[DocumentReferenceID] = [Txn].[DocumentReferenceID] WHERE [TxnPeriod].[GLPeriod] <= ''%Current%'' GROUP BY [Txn].[DebtorID]) AS [DbtrAgedBalance] INNER JOIN [Debtor] ON [Debtor].[ID] = [DbtrAgedBalance].[DebtorID]', '', 'Debtor aged trial balance', 'One row per debtor.')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Notes]) VALUES ('frmDebtorATBListingDetailed', 'SELECT [DbtrAgedBalance].[DebtorID], [Debtor].[DebtorNo], [Debtor].[DebtorName], [DbtrAgedBalance].[Balance], [DbtrAgedBalance].[Current], [DbtrAgedBalance].[30Days], [DbtrAgedBalance].[60Days], [DbtrAgedBalance].[90Days], [DbtrAgedBalance].[120Days], [Debtor].[ParentID] FROM (SELECT [Txn].[DebtorID], SUM([Txn].[TransactionAmount]) AS [Balance], SUM(CASE WHEN [Doc].[DocPeriod] > ''%30Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [Current], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%30Days%'' AND [Doc].[DocPeriod] > ''%60Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [30Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%60Days%'' AND [Doc].[DocPeriod] > ''%90Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [60Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%90Days%'' AND [Doc].[DocPeriod] > ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [90Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [120Days] FROM [FMS_DebtorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN (SELECT [T].[DocumentTypeID], [T].[DocumentReferenceID], MIN([P].[GLPeriod]) AS [DocPeriod] FROM [FMS_DebtorTransaction] AS [T] INNER JOIN [FMS_GL_Calendar] AS [P] ON [P].[ID] = [T].[GLPeriodID] GROUP BY [T].[DocumentTypeID], [T].[DocumentReferenceID]) AS [Doc] ON [Doc].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [Doc].[DocumentReferenceID] = [Txn].[DocumentReferenceID] WHERE [TxnPeriod].[GLPeriod] <= ''%Current%'' GROUP BY [Txn].[DebtorID]) AS [DbtrAgedBalance] INNER JOIN [Debtor] ON [Debtor].[ID] = [DbtrAgedBalance].[DebtorID]', '', 'Debtor aged trial balance by debtor', 'One row per debtor, with its number and name.')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Notes]) VALUES ('frmCreditorATBListing', 'SELECT [CreditorAgedBalance].[CreditorID], [CreditorAgedBalance].[Balance], [CreditorAgedBalance].[Current], [CreditorAgedBalance].[30Days], [CreditorAgedBalance].[60Days], [CreditorAgedBalance].[90Days], [CreditorAgedBalance].[120Days] FROM (SELECT [Txn].[CreditorID], SUM([Txn].[TransactionAmount]) AS [Balance], SUM(CASE WHEN [Doc].[DocPeriod] > ''%30Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [Current], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%30Days%'' AND [Doc].[DocPeriod] > ''%60Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [30Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%60Days%'' AND [Doc].[DocPeriod] > ''%90Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [60Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%90Days%'' AND [Doc].[DocPeriod] > ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [90Days], SUM(CASE WHEN [Doc].[DocPeriod] <= ''%120Days%'' THEN [Txn].[TransactionAmount] ELSE 0 END) AS [120Days] FROM [FMS_CreditorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN (SELECT [T].[DocumentTypeID], [T].[DocumentReferenceID], MIN([P].[GLPeriod]) AS [DocPeriod] FROM [FMS_CreditorTransaction] AS [T] INNER JOIN [FMS_GL_Calendar] AS [P] ON [P].[ID] = [T].[GLPeriodID] GROUP BY [T].[DocumentTypeID], [T].[DocumentReferenceID]) AS [Doc] ON [Doc].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [Doc].[DocumentReferenceID] = [Txn].[DocumentReferenceID] WHERE [TxnPeriod].[GLPeriod] <= ''%Current%'' GROUP BY [Txn].[CreditorID]) AS [CreditorAgedBalance] INNER JOIN [Creditor] ON [Creditor].[ID] = [CreditorAgedBalance].[CreditorID]', '', 'Creditor aged trial balance', 'One row per creditor.')
+GO
+-- The supplier invoice types (NumField1 holds e_Creditor_Invoice_Type).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'MAN', 'Manual invoice', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'LSC', 'Local subcontractor invoice', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'LHS', 'Linehaul subcontractor invoice', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'CC', 'Credit card invoice', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CREDITOR_INVOICE_TYPE', 'SRV', 'Service invoice', 5)
+GO
+CREATE TABLE [CompanyParent] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CompanyCode] NVARCHAR(50) NULL,
+    [IPAddress] NVARCHAR(255) NULL,
+    [PortNumber] INT NOT NULL DEFAULT 0,
+    [DatabaseName] NVARCHAR(255) NULL,
+    [UserName] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [CompanyChild] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CompanyCode] NVARCHAR(50) NULL,
+    [IPAddress] NVARCHAR(255) NULL,
+    [PortNumber] INT NOT NULL DEFAULT 0,
+    [DatabaseName] NVARCHAR(255) NULL,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Username] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL
+)
+GO
+-- Bank accounts (clsBankAccount): each tied to a GL account and location, optionally a credit-card merchant
+-- (CreditorID); names by language in [FMS_BankAccount_ML].
+CREATE TABLE [FMS_BankAccount] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BankID] INT NOT NULL DEFAULT 0,
+    [BSBNo] NVARCHAR(255) NULL,
+    [AccountNo] NVARCHAR(255) NULL,
+    [AccountName] NVARCHAR(255) NULL,
+    [ElecDepositNo] NVARCHAR(255) NULL,
+    [CardTypeID] INT NOT NULL DEFAULT 0,
+    [ExpDate] DATETIME NULL,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [ChequeNumber] INT NOT NULL DEFAULT 0,
+    [ChequeNoLength] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- GL cost centres (names by language in [FMS_GL_CostCentre_ML]) and the maps of a child company's accounts
+-- and cost centres onto the parent's.
+CREATE TABLE [FMS_GL_CostCentre] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequiresApproval] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [ParentCompanyID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [CostCentreGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_GL_CostCentre_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GL_CostCentreID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [ChildAccountMapping] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChildAccountCode] NVARCHAR(255) NULL,
+    [ChildAccountDesc] NVARCHAR(255) NULL,
+    [CompanyChildID] INT NOT NULL DEFAULT 0,
+    [ChildAccountID] INT NOT NULL DEFAULT 0,
+    [AccountID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [ChildCostCentreMapping] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChildCostCentreCode] NVARCHAR(255) NULL,
+    [ChildCostCentreDesc] NVARCHAR(255) NULL,
+    [CompanyChildID] INT NOT NULL DEFAULT 0,
+    [ChildCostCentreID] INT NOT NULL DEFAULT 0,
+    [CostCentreID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- GL mappings to an outside ledger (clsGLMappingHeader, clsGLMappingDetail): a header and its lines, each
+-- line an outside account and location for one GL account and location.
+CREATE TABLE [FMS_GL_MappingHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLMappingTypeID] INT NOT NULL DEFAULT 0,
+    [TypeDescription] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL DEFAULT (GETDATE()),
+    [CreatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_GL_MappingLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Extrend_GL_Acct] NVARCHAR(255) NULL,
+    [Extrend_GL_Loc] NVARCHAR(255) NULL,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_MappingHeaderID] INT NOT NULL DEFAULT 0,
+    [GLMappingLinesNotes] NVARCHAR(MAX) NULL
+)
+GO
+-- The GL matrix (clsGLMatrix): up to five table types and IDs pick the GL account, location and cost centre.
+CREATE TABLE [GLMatrixHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLMatrixCodeID] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_1] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_1] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_2] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_2] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_3] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_3] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_4] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_4] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableTypeID_5] INT NOT NULL DEFAULT 0,
+    [GLMatrixTableID_5] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [GLMatrixDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLMatrixHeaderID] INT NOT NULL DEFAULT 0,
+    [AccountID] INT NOT NULL DEFAULT 0,
+    [LocationID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CostCentreID] INT NOT NULL DEFAULT 0
+)
+GO
+-- GL budgets and movements: the budget per year, account and location; the movement and budget per period
+-- ([FMS_GL_MonthlyMovement]) and per year with its opening balance ([FMS_GL_YearlyMovement]).
+CREATE TABLE [FMS_GL_Budget] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLYearID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_GL_MonthlyMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [MTDMovementAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EOYMovementAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BudgetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Revised] INT NOT NULL DEFAULT 0,
+    [RevisedAmount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_GL_YearlyMovement] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OpeningBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [YTDMovementAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EOYMovementAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLYearID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Exchange rates per currency from an effective date, actual and forecast.
+CREATE TABLE [FMS_ExchangeRate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [EffectiveDateTime] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_ForecastExchangeRate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [EffectiveDateTime] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Standing journals: a template journal and its lines, copied into a new journal when used.
+CREATE TABLE [FMS_StandingJNLHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StandingJNLCode] NVARCHAR(255) NULL,
+    [JournalTypeID] INT NOT NULL DEFAULT 0,
+    [JournalDescription] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUsedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_StandingJNLDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JournalHeaderID] INT NOT NULL DEFAULT 0,
+    [JournalLineNo] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- The document lines that make up one GL distribution row.
+CREATE TABLE [FMS_DistributionDetailLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DistributionDetailID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocumentDetailID] INT NOT NULL DEFAULT 0
+)
+GO
+-- How a creditor or debtor is sent its documents: mailing type, delivery method, email and file format.
+CREATE TABLE [CreditorCommsDetails] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [ExportMailingTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryMethodID] INT NOT NULL DEFAULT 0,
+    [EmailTypeID] INT NOT NULL DEFAULT 0,
+    [AttachFileFormatTypeID] INT NOT NULL DEFAULT 0,
+    [TelephoneTypeID] INT NOT NULL DEFAULT 0,
+    [FaxTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DebtorCommsDetails] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [ExportMailingTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryMethodID] INT NOT NULL DEFAULT 0,
+    [EmailTypeID] INT NOT NULL DEFAULT 0,
+    [AttachFileFormatTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Opening balances loaded for debtors and creditors, one row a document, flagged once posted to the ledger.
+CREATE TABLE [FMS_DebtorInitialLoad] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TranDate] DATETIME NULL,
+    [DueDate] DATETIME NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsUpdated] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorInitialLoad] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [TranDate] DATETIME NULL,
+    [DueDate] DATETIME NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IsUpdated] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Debtor and creditor journals with their GL distribution lines.
+CREATE TABLE [FMS_DebtorJournalDist] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DebtorJournalID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ForeignAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorJournal] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JournalNo] NVARCHAR(255) NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [JournalUpdated] INT NOT NULL DEFAULT 0,
+    [IsDistributed] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [JournalDate] DATETIME NULL,
+    [DueDate] DATETIME NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0,
+    [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorJournalDist] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorJournalID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ForeignAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CurrencyID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Notes kept against a debtor document about its payment.
+CREATE TABLE [FMS_DebtorPaymentNote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PaidFlag] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [DocumentRefID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Debtor invoice sublines (under [FMS_InvoiceLines]), invoice runs, and the pre-invoices a run builds
+-- (header, lines, sublines) before they become invoices.
+CREATE TABLE [FMS_InvoiceSublines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocumentLineID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_InvoiceRun] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RunNo] NVARCHAR(255) NULL,
+    [RunTypeID] INT NOT NULL DEFAULT 0,
+    [RunDate] DATETIME NULL,
+    [FromDate] DATETIME NULL,
+    [UpToDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Invoiced] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_PreInvoiceHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DateField2] DATETIME NULL,
+    [InvoiceRunID] INT NOT NULL DEFAULT 0,
+    [InvoiceNo] NVARCHAR(255) NULL,
+    [Type_InvCred] INT NOT NULL DEFAULT 0,
+    [CreditNotesInvoiceID] INT NOT NULL DEFAULT 0,
+    [CustID] INT NOT NULL DEFAULT 0,
+    [CustCode] NVARCHAR(255) NULL,
+    [CustName] NVARCHAR(255) NULL,
+    [CustContact] NVARCHAR(255) NULL,
+    [CustAddrID] INT NOT NULL DEFAULT 0,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [SenderAddrID] INT NOT NULL DEFAULT 0,
+    [SenderCode] NVARCHAR(255) NULL,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ReceiverAddrID] INT NOT NULL DEFAULT 0,
+    [ReceiverCode] NVARCHAR(255) NULL,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtras] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ConsolidateInv] INT NOT NULL DEFAULT 0,
+    [PrintingLayoutID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [TextField6] NVARCHAR(255) NULL,
+    [TextField7] NVARCHAR(255) NULL,
+    [TextField8] NVARCHAR(255) NULL,
+    [TextField9] NVARCHAR(255) NULL,
+    [TextField10] NVARCHAR(255) NULL,
+    [TextField11] NVARCHAR(255) NULL,
+    [TextField12] NVARCHAR(255) NULL,
+    [TextField13] NVARCHAR(255) NULL,
+    [TextField14] NVARCHAR(255) NULL,
+    [TextField15] NVARCHAR(255) NULL,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField8] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField9] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField10] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [FlagField3] INT NOT NULL DEFAULT 0,
+    [DateField1] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_PreInvoiceLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PreInvoiceHeaderID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [TextField6] NVARCHAR(255) NULL,
+    [TextField7] NVARCHAR(255) NULL,
+    [TextField8] NVARCHAR(255) NULL,
+    [TextField9] NVARCHAR(255) NULL,
+    [TextField10] NVARCHAR(255) NULL,
+    [TextField11] NVARCHAR(255) NULL,
+    [TextField12] NVARCHAR(255) NULL,
+    [TextField13] NVARCHAR(255) NULL,
+    [TextField14] NVARCHAR(255) NULL,
+    [TextField15] NVARCHAR(255) NULL,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField8] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField9] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField10] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [FlagField3] INT NOT NULL DEFAULT 0,
+    [DateField1] DATETIME NULL,
+    [DateField2] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_PreInvoiceSubLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PreInvoiceLineID] INT NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NULL,
+    [TextField2] NVARCHAR(255) NULL,
+    [TextField3] NVARCHAR(255) NULL,
+    [TextField4] NVARCHAR(255) NULL,
+    [TextField5] NVARCHAR(255) NULL,
+    [NumField1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField2] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField3] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField4] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField5] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocumentLineID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Replacement invoices: the invoice an invoice replaces, and why.
+CREATE TABLE [FMS_ReplacementDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [OrigInvoiceID] INT NOT NULL DEFAULT 0,
+    [OrigUpdated] INT NOT NULL DEFAULT 0,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReplacementDate] DATETIME NULL
+)
+GO
+-- Invoice finance (floor plan) batches and their invoices.
+CREATE TABLE [FMS_InvoiceFinance] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [FolioNo] NVARCHAR(255) NULL,
+    [Number] NVARCHAR(255) NULL,
+    [SentBy] INT NOT NULL DEFAULT 0,
+    [SentDate] DATETIME NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_InvoiceFinanceLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [HeaderID] INT NOT NULL DEFAULT 0,
+    [InvoiceHeaderID] INT NOT NULL DEFAULT 0,
+    [ReleaseNo] NVARCHAR(255) NULL,
+    [FloorPlanID] INT NOT NULL DEFAULT 0,
+    [PaymentDate] DATETIME NULL
+)
+GO
+-- The purchase orders a creditor invoice pays, and exports of creditor invoices to an outside ledger.
+CREATE TABLE [FMS_CreditorInvoicePurchaseOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CreditorInvoiceID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_CreditorInvoiceExportHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Export_TypeID] INT NOT NULL DEFAULT 0,
+    [Invoice_Type] INT NOT NULL DEFAULT 0,
+    [Export_Number] NVARCHAR(255) NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_CreditorInvoiceExportLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [HeaderID] INT NOT NULL DEFAULT 0,
+    [CreditorInvID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Bulk creditor payments, and direct debit (EFT) registers with the creditor payments they hold.
+CREATE TABLE [FMS_CreditorPayment_Bulk] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FolioNo] NVARCHAR(255) NULL,
+    [PaymentNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [PaymentsDueUptoDate] DATETIME NULL,
+    [CreditorGroupID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [PaymentReference] NVARCHAR(255) NULL,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DirectDebit_EFT_AccountID] INT NOT NULL DEFAULT 0,
+    [DirectDebit_Manual_AccountID] INT NOT NULL DEFAULT 0,
+    [Cheque_Auto_AccountID] INT NOT NULL DEFAULT 0,
+    [Cheque_Manual_AccountID] INT NOT NULL DEFAULT 0,
+    [CreditCard_AccountID] INT NOT NULL DEFAULT 0,
+    [Cash_AccountID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [ApprovedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [ApprovedDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_DirectDebitHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RegisterNo] NVARCHAR(255) NULL,
+    [PaymentDate] DATETIME NULL,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [ABA_File] NVARCHAR(255) NULL,
+    [ABA_Filename] NVARCHAR(255) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_DirectDebitDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DirectDebitHeaderID] INT NOT NULL DEFAULT 0,
+    [CreditorPaymentID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Prompt payment lines (the documents paid) and their GL distribution.
+CREATE TABLE [FMS_PromptPaymentLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Reference] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PromptPaymentID] INT NOT NULL DEFAULT 0,
+    [InvoiceDate] DATETIME NULL,
+    [GSTAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BASCategoryID] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_PromptPaymentDist] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PromptPaymentID] INT NOT NULL DEFAULT 0,
+    [GL_LocationID] INT NOT NULL DEFAULT 0,
+    [GL_AccountID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- Bank reconciliation extras (fees, interest, ...) and the templates they are made from.
+CREATE TABLE [FMS_ReconciliationExtra] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Description] NVARCHAR(255) NULL,
+    [TranDate] DATETIME NULL,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [ReconciliatedFlag] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [DocNumber] NVARCHAR(255) NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(255) NULL,
+    [CompBranch] NVARCHAR(255) NULL,
+    [BAS_CategoryID] INT NOT NULL DEFAULT 0,
+    [BasGSTFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [BankReconciliationID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FMS_ReconciliationExtraTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [GLAccountID] INT NOT NULL DEFAULT 0,
+    [GLLocationID] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [DocNumber] NVARCHAR(255) NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(255) NULL,
+    [BAS_CategoryID] INT NOT NULL DEFAULT 0,
+    [BasGSTFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [TemplateCode] NVARCHAR(255) NULL,
+    [TemplateDescription] NVARCHAR(255) NULL,
+    [TemplateNotes] NVARCHAR(MAX) NULL
+)
+GO
+-- BAS (tax) years and periods, with their names by language; the BAS detail each document writes, and
+-- manual BAS entries.
+CREATE TABLE [FMS_BAS_Year] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL,
+    [NoOfPeriods] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdateUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_BAS_Year_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FMS_BAS_YearID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [FMS_BAS_Calendar] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [YearID] INT NOT NULL DEFAULT 0,
+    [BASPeriod] NVARCHAR(255) NULL,
+    [PeriodStartDate] DATETIME NULL,
+    [PeriodEndDate] DATETIME NULL,
+    [PeriodName] NVARCHAR(255) NULL,
+    [PeriodShortName] NVARCHAR(255) NULL,
+    [PeriodStatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdateUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_BAS_Calendar_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FMS_BAS_CalendarID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [PeriodName] NVARCHAR(255) NULL,
+    [PeriodShortName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [FMS_BAS_Detail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BASPeriodID] INT NOT NULL DEFAULT 0,
+    [BASCategoryID] INT NOT NULL DEFAULT 0,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GSTAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocTypeID] INT NOT NULL DEFAULT 0,
+    [DocID] INT NOT NULL DEFAULT 0,
+    [DocDate] DATETIME NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(255) NULL,
+    [TxnDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FMS_BAS_ManualEntry] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BASPeriodID] INT NOT NULL DEFAULT 0,
+    [BASCategoryID] INT NOT NULL DEFAULT 0,
+    [BASNo] NVARCHAR(255) NULL,
+    [DocTypeID] INT NOT NULL DEFAULT 0,
+    [DocNo] NVARCHAR(255) NULL,
+    [DocDate] DATETIME NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [ABNNo] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GSTAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GSTFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedByUserID] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- Withholding tax forms, one per document that withheld tax.
+CREATE TABLE [FMS_WithholdingTaxForm] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WTFormNumber] NVARCHAR(255) NULL,
+    [RefType] INT NOT NULL DEFAULT 0,
+    [RefID] INT NOT NULL DEFAULT 0,
+    [PayerTypeID] INT NOT NULL DEFAULT 0,
+    [PNDTypeID] INT NOT NULL DEFAULT 0,
+    [TaxID] NVARCHAR(255) NULL,
+    [CompBranch] NVARCHAR(255) NULL,
+    [Cancelled] INT NOT NULL DEFAULT 0,
+    [Reversal] INT NOT NULL DEFAULT 0,
+    [Deleted] INT NOT NULL DEFAULT 0
+)
+GO
+-- Thai tax records per document, and manual tax entries.
+CREATE TABLE [ThaiTax_Detail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [TaxCategory] INT NOT NULL DEFAULT 0,
+    [TaxCodeID] INT NOT NULL DEFAULT 0,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Percentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DocTypeID] INT NOT NULL DEFAULT 0,
+    [DocID] INT NOT NULL DEFAULT 0,
+    [DocDate] DATETIME NULL,
+    [RefID] INT NOT NULL DEFAULT 0,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [TaxIDCode] NVARCHAR(255) NULL,
+    [CompBranch] NVARCHAR(255) NULL,
+    [TxnDate] DATETIME NULL,
+    [Claimable] INT NOT NULL DEFAULT 0,
+    [Individual] INT NOT NULL DEFAULT 0,
+    [Overseas] INT NOT NULL DEFAULT 0,
+    [PNDType] INT NOT NULL DEFAULT 0,
+    [Status] INT NOT NULL DEFAULT 0,
+    [ReplDetailID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [ThaiTax_ManualEntry] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ManualTaxNo] NVARCHAR(255) NULL,
+    [GLPeriodID] INT NOT NULL DEFAULT 0,
+    [TaxCategory] INT NOT NULL DEFAULT 0,
+    [TaxCodeID] INT NOT NULL DEFAULT 0,
+    [GrossAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Percentage] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxFreeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxFreeCodeID] INT NOT NULL DEFAULT 0,
+    [DocTypeID] INT NOT NULL DEFAULT 0,
+    [DocNo] NVARCHAR(255) NULL,
+    [DocDate] DATETIME NULL,
+    [RefCode] NVARCHAR(255) NULL,
+    [RefName] NVARCHAR(255) NULL,
+    [TaxIDCode] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- Interface tables for an outside warehouse system: purchase orders, stock transaction advices and requests.
+CREATE TABLE [GM_PurchaseOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderNo] NVARCHAR(255) NULL,
+    [SupplierCode] NVARCHAR(255) NULL,
+    [SupplierName] NVARCHAR(255) NULL,
+    [ProductCode] NVARCHAR(255) NULL,
+    [ProductDescription] NVARCHAR(255) NULL,
+    [QtyOrdered] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [ProcessedDate] DATETIME NULL,
+    [DownloadedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [GM_StockTransactionAdvice] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DownloadFlag] INT NOT NULL DEFAULT 0,
+    [DownloadDate] DATETIME NULL,
+    [BatchNo] NVARCHAR(255) NULL,
+    [LineNumber] INT NOT NULL DEFAULT 0,
+    [MessageType] NVARCHAR(255) NULL,
+    [CustOrderNo] NVARCHAR(255) NULL,
+    [CustOrderType] NVARCHAR(255) NULL,
+    [ProductCode] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [TransactionQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [POrderNumber] NVARCHAR(255) NULL,
+    [DeliveryDocketNo] NVARCHAR(255) NULL,
+    [InvoiceNumber] NVARCHAR(255) NULL,
+    [Comments] NVARCHAR(MAX) NULL,
+    [CancelType] INT NOT NULL DEFAULT 0,
+    [CancelSuccessFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [GM_StockTransactionRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchNo] NVARCHAR(255) NULL,
+    [LineNumber] INT NOT NULL DEFAULT 0,
+    [MessageType] NVARCHAR(255) NULL,
+    [CustomerOrderNo] NVARCHAR(255) NULL,
+    [CustomerOrderType] NVARCHAR(255) NULL,
+    [ProductCode] NVARCHAR(255) NULL,
+    [DocumentDate] DATETIME NULL,
+    [TransactionQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ShipName_Instructions1] NVARCHAR(255) NULL,
+    [ShipAdd1_Instructions2] NVARCHAR(255) NULL,
+    [ShipAdd2_Instructions3] NVARCHAR(255) NULL,
+    [ShipAdd3_Instructions4] NVARCHAR(255) NULL,
+    [Comment] NVARCHAR(MAX) NULL,
+    [CancelType] INT NOT NULL DEFAULT 0,
+    [COD_AmountToCollect] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NameOfPersonPaying] NVARCHAR(255) NULL,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [DownloadDate] DATETIME NULL,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [ProcessedDate] DATETIME NULL,
+    [OrderID] INT NOT NULL DEFAULT 0,
+    [ConsignmentID] INT NOT NULL DEFAULT 0
+)
+GO
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)
+-- Employees (clsEmployee) and their names by language; time cards and shift notes point at them.
+CREATE TABLE [Employee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeTypeID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [IsCounterStaff] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [PricingDebtorID] INT NOT NULL DEFAULT 0,
+    [CardNumber] NVARCHAR(255) NULL,
+    [MaxDiscount] FLOAT NOT NULL DEFAULT 0,
+    [DefaultWarehouseID] INT NOT NULL DEFAULT 0,
+    [DefaultDepotID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Employee_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [EmployeeNo] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL
+)
+GO
+-- QA questions with their multiple-choice options, and the question sets that list them (clsQA_Question, clsQA_QuestionSet).
+CREATE TABLE [QA_Question] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Question] NVARCHAR(255) NULL,
+    [AnswerType] INT NOT NULL DEFAULT 0,
+    [ExpectedAnswerFrom] FLOAT NOT NULL DEFAULT 0,
+    [ExpectedAnswerTo] FLOAT NOT NULL DEFAULT 0,
+    [AnswerRequiredFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectPrompt] NVARCHAR(255) NULL,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [SpawnCorrectQuestionID] INT NOT NULL DEFAULT 0,
+    [SpawnIncorrectQuestionID] INT NOT NULL DEFAULT 0,
+    [DataFieldLinkID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionMultipleChoice] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0,
+    [OptionText] NVARCHAR(255) NULL,
+    [CorrectFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectFlag] INT NOT NULL DEFAULT 0,
+    [IncorrectPrompt] NVARCHAR(255) NULL,
+    [SelectedQuestionID] INT NOT NULL DEFAULT 0,
+    [UnSelectedQuestionID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionSet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ExternalReference] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [IsDefaultForType] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_QuestionSetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0
+)
+GO
+-- QA answers (pre-trip checks through QA) and their lines, one per question.
+CREATE TABLE [QA_Answer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [VehicleTypeID] INT NOT NULL DEFAULT 0,
+    [AnswerTime] DATETIME NULL,
+    [SignatureImage] VARBINARY(MAX) NULL
+)
+GO
+CREATE TABLE [QA_AnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [AnswerValue] INT NOT NULL DEFAULT 0,
+    [PreTripAnswerID] INT NOT NULL DEFAULT 0,
+    [GPSAnswerValue] INT NOT NULL DEFAULT 0,
+    [ManualEditFlag] INT NOT NULL DEFAULT 0
+)
+GO
+-- QA master properties, the property sets that group them, and the values recorded for a product batch.
+CREATE TABLE [QA_MasterProperties] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Property] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [CategoryPID] INT NOT NULL DEFAULT 0,
+    [SectionText] NVARCHAR(255) NULL,
+    [SectionPID] INT NOT NULL DEFAULT 0,
+    [CategoryText] NVARCHAR(255) NULL,
+    [ValueTypePID] INT NOT NULL DEFAULT 0,
+    [ValueRequiredFlag] INT NOT NULL DEFAULT 0,
+    [ExampleTextValue] NVARCHAR(255) NULL,
+    [DisplayOrder] FLOAT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [UnitTypeID] INT NOT NULL DEFAULT 0,
+    [ShortDesc] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [QA_PropertySet] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertySetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PropertySetID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertyValue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [Serial_Batch] NVARCHAR(255) NULL,
+    [MfgDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [QA_PropertyValueLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PropertyValueID] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [ValueText] NVARCHAR(255) NULL,
+    [ValueNumber] FLOAT NOT NULL DEFAULT 0,
+    [ValueNotes] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [QA_ProductLabTest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [LabTestID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Production QA: answers to a question set for a batch card, work centre or equipment, positive release, QC interval readings (t0..t23).
+CREATE TABLE [FML_QAAnswer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [AnswerDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EquipmentID] INT NOT NULL DEFAULT 0,
+    [PositiveReleaseHeaderID] INT NOT NULL DEFAULT 0,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [AnswerIndex] INT NOT NULL DEFAULT 0,
+    [AllAnswersAcceptable] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [SupervisorSignID] INT NOT NULL DEFAULT 0,
+    [SupervisorSignDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_QAAnswerLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_QAAnswerID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineID] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [Question] NVARCHAR(255) NULL,
+    [AnswerType] INT NOT NULL DEFAULT 0,
+    [AnswerText] NVARCHAR(MAX) NULL,
+    [AnswerNumber] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [QuestionSetLineNo] INT NOT NULL DEFAULT 0,
+    [SpawnedFromQuestionID] INT NOT NULL DEFAULT 0,
+    [DisplayOrder] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_PositiveReleaseHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [MfgDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderNo] NVARCHAR(255) NULL,
+    [Printed] INT NOT NULL DEFAULT 0,
+    [Released] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_QCIntervalRecord] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [AnswerDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [AnswerIndex] INT NOT NULL DEFAULT 0,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [IntervalStartTime] DATETIME NULL,
+    [IntervalMinutes] INT NOT NULL DEFAULT 0,
+    [NumberOfIntervals] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [SupervisorSignID] INT NOT NULL DEFAULT 0,
+    [SupervisorSignDate] DATETIME NULL,
+    [FinishedProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_QCIntervalRecordLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FML_QCIntervalRecordID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineID] INT NOT NULL DEFAULT 0,
+    [QuestionSetLineNo] INT NOT NULL DEFAULT 0,
+    [QuestionID] INT NOT NULL DEFAULT 0,
+    [Question] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [t0] NVARCHAR(255) NULL,
+    [t1] NVARCHAR(255) NULL,
+    [t2] NVARCHAR(255) NULL,
+    [t3] NVARCHAR(255) NULL,
+    [t4] NVARCHAR(255) NULL,
+    [t5] NVARCHAR(255) NULL,
+    [t6] NVARCHAR(255) NULL,
+    [t7] NVARCHAR(255) NULL,
+    [t8] NVARCHAR(255) NULL,
+    [t9] NVARCHAR(255) NULL,
+    [t10] NVARCHAR(255) NULL,
+    [t11] NVARCHAR(255) NULL,
+    [t12] NVARCHAR(255) NULL,
+    [t13] NVARCHAR(255) NULL,
+    [t14] NVARCHAR(255) NULL,
+    [t15] NVARCHAR(255) NULL,
+    [t16] NVARCHAR(255) NULL,
+    [t17] NVARCHAR(255) NULL,
+    [t18] NVARCHAR(255) NULL,
+    [t19] NVARCHAR(255) NULL,
+    [t20] NVARCHAR(255) NULL,
+    [t21] NVARCHAR(255) NULL,
+    [t22] NVARCHAR(255) NULL,
+    [t23] NVARCHAR(255) NULL
+)
+GO
+-- Batch card statuses (clsBatchCardStatusVar, BATCH_CARD_STATUS) and master batch statuses (MASTER_BATCH_STATUS): NumField1 holds eBatchCardStatus / eMasterBatchStatus.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BATCH_CARD_STATUS', 'ENTERED', 'Entered', 1),
+    ('BATCH_CARD_STATUS', 'COMPLETED', 'Completed', 2), ('BATCH_CARD_STATUS', 'INPROGRESS', 'In progress', 3),
+    ('BATCH_CARD_STATUS', 'FORECAST', 'Forecast', 4), ('BATCH_CARD_STATUS', 'UPDATED', 'Updated', 5),
+    ('BATCH_CARD_STATUS', 'PROPOSED', 'Proposed', 6), ('BATCH_CARD_STATUS', 'FORECASTPROP', 'Forecast proposed', 7),
+    ('BATCH_CARD_STATUS', 'SETUP', 'Setup', 8), ('BATCH_CARD_STATUS', 'CONFIRMED', 'Confirmed', 9),
+    ('BATCH_CARD_STATUS', 'CANCELLED', 'Cancelled', -1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MASTER_BATCH_STATUS', 'PROPFCST', 'Proposed forecast', 1),
+    ('MASTER_BATCH_STATUS', 'FORECAST', 'Forecast', 2), ('MASTER_BATCH_STATUS', 'SCHEDULED', 'Scheduled', 3),
+    ('MASTER_BATCH_STATUS', 'INPROGRESS', 'In progress', 4), ('MASTER_BATCH_STATUS', 'COMPLETED', 'Completed', 5),
+    ('MASTER_BATCH_STATUS', 'CANCELLED', 'Cancelled', 6), ('MASTER_BATCH_STATUS', 'CHILDWIP', 'Child work in progress', 7),
+    ('MASTER_BATCH_STATUS', 'ENTERED', 'Entered', 8)
+GO
+-- The kinds of procedure line (clsProcedureLineTypeVar): NumField1 holds eProcedureLineType.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PROCEDURE_LINE_TYPE', 'PROD', 'Product', 1),
+    ('PROCEDURE_LINE_TYPE', 'STD', 'Standard comment', 2), ('PROCEDURE_LINE_TYPE', 'FREE', 'Free comment', 3)
+GO
+-- Procedures (clsProcedure): the header per formula and issue, its lines, history, and the standard comments lines may show.
+CREATE TABLE [FML_Procedure] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DefaultEntry] INT NOT NULL DEFAULT 0,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [IssueNo] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [FGWarehouseID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [Hours] FLOAT NOT NULL DEFAULT 0,
+    [OverheadHours] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_ProcedureLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] INT NOT NULL DEFAULT 0,
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [CommentID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [ProcedureID] INT NOT NULL DEFAULT 0,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [FML_ProcedureHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LogWhen] DATETIME NULL,
+    [Action] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ProcedureID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_StdComment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [FML_StdComment_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StdCommentID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [FML_FormulaContainer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormulaID] INT NOT NULL DEFAULT 0,
+    [ContainerID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Batch card parts: finished products, completion parts, load sequences, over-completion log, packages, staff and the plan header.
+CREATE TABLE [FML_BatchCardProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickedQty] FLOAT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EstimatedQty] FLOAT NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [SOHEstimatedQty] FLOAT NOT NULL DEFAULT 0,
+    [SOHCompletedQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardCompletePart] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [BatchCompletionID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [MixName] NVARCHAR(255) NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [IssueNo] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardLoadSeq] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SeqPickedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [ReadyToLoad] INT NOT NULL DEFAULT 0,
+    [SplitOriginalID] INT NOT NULL DEFAULT 0,
+    [SeqUsedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DoNotLoad] INT NOT NULL DEFAULT 0,
+    [Sequence] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL,
+    [EndTime] DATETIME NULL,
+    [BatchHasBeenSplit] INT NOT NULL DEFAULT 0,
+    [ThisLoadComplete] INT NOT NULL DEFAULT 0,
+    [LoadFullyUsed] INT NOT NULL DEFAULT 0,
+    [UsedForOutputQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OutputQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OutputUOMID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardOverCompLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [DateLogged] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [BatchCardPartsUsedID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [TotalCompletionQty] FLOAT NOT NULL DEFAULT 0,
+    [TotalIssued] FLOAT NOT NULL DEFAULT 0,
+    [CompletionQty] FLOAT NOT NULL DEFAULT 0,
+    [RequiredQty] FLOAT NOT NULL DEFAULT 0,
+    [AvailableQty] FLOAT NOT NULL DEFAULT 0,
+    [BatchOverCompPerc] FLOAT NOT NULL DEFAULT 0,
+    [OverallPercOver] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [PackageNumberID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchCardStaff] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL
+)
+GO
+CREATE TABLE [FML_BatchCardStaffEmployee] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchCardStaffID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPlanHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TopMostMasterBatchID] INT NOT NULL DEFAULT 0,
+    [MasterBatchID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [UsingStartDate] DATETIME NULL,
+    [UsingDueDate] DATETIME NULL,
+    [UsingStartASAP] INT NOT NULL DEFAULT 0,
+    [UsingHaveReadyBy] INT NOT NULL DEFAULT 0,
+    [DateScheduleRun] DATETIME NULL,
+    [ScheduledByUserID] INT NOT NULL DEFAULT 0,
+    [DateScheduleUpdated] DATETIME NULL,
+    [UpdatedByUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Batch pick jobs: lines, the batches and bins picked, and the finished products.
+CREATE TABLE [FML_BatchPickJobLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [MixName] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [IsPackaging] INT NOT NULL DEFAULT 0,
+    [IsPrePack] INT NOT NULL DEFAULT 0,
+    [NeededQty] FLOAT NOT NULL DEFAULT 0,
+    [NeededSOHQty] FLOAT NOT NULL DEFAULT 0,
+    [PendingQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPickJobBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [PendingQty] FLOAT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [MfgDate] DATETIME NULL,
+    [BatchPickJobLineID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_BatchPickJobFinProd] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BatchPickJobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [PickQty] FLOAT NOT NULL DEFAULT 0,
+    [SOHPickQty] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Equipment with its properties, downtime, shift notes and the touch screen logs.
+CREATE TABLE [FML_Equipment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Model] NVARCHAR(255) NULL,
+    [Serial] NVARCHAR(255) NULL,
+    [PartNumber] NVARCHAR(255) NULL,
+    [Manufacturer] NVARCHAR(255) NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [PurchaseDate] DATETIME NULL,
+    [EquipImage] VARBINARY(MAX) NULL,
+    [GeneralPropSetID] INT NOT NULL DEFAULT 0,
+    [TestingQuSetID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_EquipProperty] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EquipmentID] INT NOT NULL DEFAULT 0,
+    [PropertySetID] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [UpdatedDate] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_EquipPropertyLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EquipPropertyID] INT NOT NULL DEFAULT 0,
+    [MasterPropertyID] INT NOT NULL DEFAULT 0,
+    [LineNo] INT NOT NULL DEFAULT 0,
+    [ValueText] NVARCHAR(255) NULL,
+    [ValueNumber] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_Downtime] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ShiftStartTime] DATETIME NULL,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL,
+    [EndTime] DATETIME NULL,
+    [Reason] NVARCHAR(255) NULL,
+    [DurationMinutes] INT NOT NULL DEFAULT 0,
+    [ReasonCodePID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [QuestionSetID] INT NOT NULL DEFAULT 0,
+    [FML_QAAnswerID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [FML_Notes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [ShiftStartDate] DATETIME NULL,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [NoteType] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [FML_TSBatchLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [ShiftStartDate] DATETIME NULL,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [CurrentUserID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL
+)
+GO
+-- Routing (clsRoutingDetail): the routing of a BOM, its operations and their standard comments.
+CREATE TABLE [MFG_RoutingDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [DefaultEntry] INT NOT NULL DEFAULT 0,
+    [IssueNo] INT NOT NULL DEFAULT 0,
+    [BatchSize] FLOAT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [FGWarehouseID] INT NOT NULL DEFAULT 0,
+    [BudgetHours] FLOAT NOT NULL DEFAULT 0,
+    [BudgetAmount] FLOAT NOT NULL DEFAULT 0,
+    [DebitMaterial] INT NOT NULL DEFAULT 0,
+    [CreditFinishedGoods] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_RoutingOperation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SetupHours] FLOAT NOT NULL DEFAULT 0,
+    [FabricationHours] FLOAT NOT NULL DEFAULT 0,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL,
+    [OperationNo] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [OperationDesc] NVARCHAR(255) NULL,
+    [RoutingDetailID] INT NOT NULL DEFAULT 0,
+    [BOMNodeID] INT NOT NULL DEFAULT 0,
+    [ProcessUnitCost] FLOAT NOT NULL DEFAULT 0,
+    [ProcessTotalCost] FLOAT NOT NULL DEFAULT 0,
+    [DrawingReference] NVARCHAR(255) NULL,
+    [UnitLength] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitWidth] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitCount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OperationTypeID] INT NOT NULL DEFAULT 0,
+    [CommentID] INT NOT NULL DEFAULT 0,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [MoveTo] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [MFG_StdComment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [MFG_StdComment_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StdCommentID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BlockText] NVARCHAR(MAX) NULL
+)
+GO
+-- MFG pick jobs: the header, lines and the batches and bins picked.
+CREATE TABLE [MFG_PickJob] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickNumber] NVARCHAR(255) NULL,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [PickDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [PickQty] FLOAT NOT NULL DEFAULT 0,
+    [OutstandingFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_PickJobLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickJobID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_PickJobBatchBin] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PickJobID] INT NOT NULL DEFAULT 0,
+    [PickJobLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [SOHQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Time cards by employee, job or batch card, and their start/finish details.
+CREATE TABLE [MFG_TimeCard] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UpdatedFlag] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [TimeCardDate] DATETIME NULL,
+    [NormalHours] FLOAT NOT NULL DEFAULT 0,
+    [TimeHalfHours] FLOAT NOT NULL DEFAULT 0,
+    [DoubleHours] FLOAT NOT NULL DEFAULT 0,
+    [BatchCardID] INT NOT NULL DEFAULT 0,
+    [ShiftID] INT NOT NULL DEFAULT 0,
+    [WorkedFullShiftFlag] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_TimeCardDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TimeCardID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [TimeCardDetailTypePID] INT NOT NULL DEFAULT 0,
+    [TimeCardUpdatedFlag] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL
+)
+GO
+-- Cost updates (clsMFG_CostUpdate): the run and its recommended costs per product.
+CREATE TABLE [MFG_CostUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FolioNo] NVARCHAR(255) NULL,
+    [UpdateNo] NVARCHAR(255) NULL,
+    [CostDate] DATETIME NULL,
+    [ReportGroupID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [UpdatedSinceDate] DATETIME NULL,
+    [ManufactSinceFlag] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [DefaultMethod] INT NOT NULL DEFAULT 0,
+    [ShowTheoryCols] INT NOT NULL DEFAULT 0,
+    [ShowLastActualCols] INT NOT NULL DEFAULT 0,
+    [ShowAverageCols] INT NOT NULL DEFAULT 0,
+    [ShowVarianceCols] INT NOT NULL DEFAULT 0,
+    [ShowMaterial] INT NOT NULL DEFAULT 0,
+    [ShowLabour] INT NOT NULL DEFAULT 0,
+    [ShowOverhead] INT NOT NULL DEFAULT 0,
+    [ShowExternal] INT NOT NULL DEFAULT 0,
+    [ShowPackaging] INT NOT NULL DEFAULT 0,
+    [ShowTotal] INT NOT NULL DEFAULT 0,
+    [FormulaFlag] INT NOT NULL DEFAULT 0,
+    [CustomerCostFlag] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [CustomerStockOnly] INT NOT NULL DEFAULT 0,
+    [AddPercToMaterialCost] FLOAT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_CostUpdateLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [CostUpdateID] INT NOT NULL DEFAULT 0,
+    [UpdateFlag] INT NOT NULL DEFAULT 0,
+    [ManualFlag] INT NOT NULL DEFAULT 0,
+    [RecommMaterialCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommLabourCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommOverheadCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommExternalCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommPackagingCost] FLOAT NOT NULL DEFAULT 0,
+    [RecommTotalCost] FLOAT NOT NULL DEFAULT 0
+)
+GO
+-- Work centre bin ranges, chassis, floor plans and job product colours.
+CREATE TABLE [MFG_WorkCentreBins] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Ranking] INT NOT NULL DEFAULT 0,
+    [BinLocationFromID] INT NOT NULL DEFAULT 0,
+    [BinLocationToID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_Chassis] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SalesOrderLineID] INT NOT NULL DEFAULT 0,
+    [PlyColourID] INT NOT NULL DEFAULT 0,
+    [CushionColourID] INT NOT NULL DEFAULT 0,
+    [Awning] INT NOT NULL DEFAULT 0,
+    [ChassisTypeID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_FloorPlan] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SecondDescription] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_JobProductColour] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ProductColourObjectID] INT NOT NULL DEFAULT 0,
+    [ProductMaterialID] INT NOT NULL DEFAULT 0,
+    [IsAllMaterials] INT NOT NULL DEFAULT 0,
+    [ProductColourID] INT NOT NULL DEFAULT 0,
+    [AutoSubstituteOnChangeOfColour] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Production lines: years, calendar periods and days, cycles with their lines and variants, product groups, and the production schedule.
+CREATE TABLE [MFG_ProductionLineYear] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [Name] NVARCHAR(255) NULL,
+    [EndDate] DATETIME NULL,
+    [NoOfPeriods] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ParentYearID] INT NOT NULL DEFAULT 0,
+    [RevisionNumber] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCalendar] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineYearID] INT NOT NULL DEFAULT 0,
+    [PeriodCode] NVARCHAR(255) NULL,
+    [PeriodStartDate] DATETIME NULL,
+    [PeriodEndDate] DATETIME NULL,
+    [PeriodName] NVARCHAR(255) NULL,
+    [PeriodShortName] NVARCHAR(255) NULL,
+    [PeriodStatusID] INT NOT NULL DEFAULT 0,
+    [DefaultDailyQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DefaultDailyStages] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineDay] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineYearID] INT NOT NULL DEFAULT 0,
+    [DayDate] DATETIME NULL,
+    [UnAvailableStatusID] INT NOT NULL DEFAULT 0,
+    [DefaultDailyQty] INT NOT NULL DEFAULT 0,
+    [DefaultDailyStages] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycle] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductLineID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Revision] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycleLines] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [Position] INT NOT NULL DEFAULT 0,
+    [Qty] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductLineCycleID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineCycleVariant] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [Position] INT NOT NULL DEFAULT 0,
+    [Qty] INT NOT NULL DEFAULT 0,
+    [ProductLineCycleLineID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionLineGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [MFG_ProductionSchedule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ScheduleDate] DATETIME NULL,
+    [VIN] NVARCHAR(255) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [BOMID] INT NOT NULL DEFAULT 0,
+    [RunNumber] NVARCHAR(255) NULL,
+    [OnLineDate] DATETIME NULL,
+    [OffLineDate] DATETIME NULL,
+    [OnLineSequence] INT NOT NULL DEFAULT 0,
+    [AssemblyOrder] INT NOT NULL DEFAULT 0,
+    [ProductionLineID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [IsRecalculateDates] INT NOT NULL DEFAULT 0,
+    [IsCancelled] INT NOT NULL DEFAULT 0,
+    [ProductionLineCycleVariantID] INT NOT NULL DEFAULT 0
+)
+GO
+
+-- A customer's own costs of a product from EffectiveDate on (lib/Pricing's cls_CustomerProductCost; customer cost updates, clsMFG_CostUpdate).
+CREATE TABLE [CustomerProductCost] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [EffectiveDate] DATETIME NULL,
+    [CostPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [MaterialCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LabourCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [OverheadCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExternalProcCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PackagingCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+-- The area's database functions and procedure, written from their callers. They wait, commented out, until the
+-- stand-in takes CREATE FUNCTION / CREATE PROCEDURE batches, recursive WITH and STRING_AGG ... WITHIN GROUP (issue 12);
+-- then each line loses its leading "--   " and each "--   GO" becomes a GO line.
+--   -- Where a completion or a plan falls (dbo.GetCompletionShiftDetails(date, ShiftID), CROSS APPLY in clsBatchCardPlan,
+--   -- clsBatchCardCompletion, clsPlanMoveScheduledItems, clsShiftPlanning, clsTimeCard, clsModifyTraceabilityFunction):
+--   -- the start of the shift that holds the date (a date alone is the shift starting that day; a time up to the end of an
+--   -- overnight shift belongs to the shift that started the day before), that start's date, and the reporting date (the
+--   -- start date moved on by the shift's ReportingDateAdjust days). No row for an unknown shift.
+--   CREATE FUNCTION dbo.GetCompletionShiftDetails (@CompletionDate DATETIME, @ShiftID INT)
+--   RETURNS TABLE
+--   AS
+--   RETURN
+--       SELECT [D].[ShiftStartDateTime],
+--              CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME) AS [ShiftStartDateOnly],
+--              DATEADD(day, [D].[ReportingDateAdjust], CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME)) AS [ShiftReportingDate]
+--       FROM (SELECT DATEADD(minute, [M].[StartMinutes],
+--                        DATEADD(day, CASE WHEN [M].[Minutes] > 0 AND [M].[EndMinutes] < [M].[StartMinutes] AND [M].[Minutes] <= [M].[EndMinutes] THEN -1 ELSE 0 END, [M].[Day])) AS [ShiftStartDateTime],
+--                    [M].[ReportingDateAdjust]
+--             FROM (SELECT CAST(CAST(@CompletionDate AS DATE) AS DATETIME) AS [Day],
+--                          DATEDIFF(minute, CAST(CAST(@CompletionDate AS DATE) AS DATETIME), @CompletionDate) AS [Minutes],
+--                          DATEDIFF(minute, CAST(CAST([Shift].[StartTime] AS DATE) AS DATETIME), [Shift].[StartTime]) AS [StartMinutes],
+--                          DATEDIFF(minute, CAST(CAST([Shift].[EndTime] AS DATE) AS DATETIME), [Shift].[EndTime]) AS [EndMinutes],
+--                          [Shift].[ReportingDateAdjust]
+--                   FROM [Shift]
+--                   WHERE [Shift].[ID] = @ShiftID) AS [M]) AS [D]
+--   GO
+--   -- The batch cards of a master batch and all their sub batches (EXEC FML_MasterBatchGetSubBatches in clsMasterBatch and
+--   -- clsMasterBatchPlanning): one row of two comma lists in the same order, the batch card IDs and their dependency depth
+--   -- (1 for the master batch's own cards, one more for each level of sub batch below), deepest first, so a caller that
+--   -- reads the lists from the end meets each parent before its children. Empty lists when there are none.
+--   CREATE PROCEDURE FML_MasterBatchGetSubBatches
+--       @MasterBatchID INT
+--   AS
+--   BEGIN
+--       WITH [SubBatches] ([ID], [Depth]) AS (
+--           SELECT [BC].[ID], 1
+--           FROM [FML_BatchCard] [BC]
+--           WHERE [BC].[MasterBatchID] = @MasterBatchID
+--             AND NOT EXISTS (SELECT 1 FROM [FML_BatchCard] [P]
+--                             WHERE [P].[ID] = [BC].[ParentBatchCardID] AND [P].[ID] <> [BC].[ID] AND [P].[MasterBatchID] = @MasterBatchID)
+--           UNION ALL
+--           SELECT [C].[ID], [S].[Depth] + 1
+--           FROM [FML_BatchCard] [C]
+--           INNER JOIN [SubBatches] [S] ON [C].[ParentBatchCardID] = [S].[ID] AND [C].[ID] <> [S].[ID]
+--       )
+--       SELECT ISNULL(STRING_AGG(CAST([ID] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [BatchCardIDs],
+--              ISNULL(STRING_AGG(CAST([Depth] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [Depths]
+--       FROM [SubBatches]
+--   END
+--   GO
+--   -- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
+--   -- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
+--   CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
+--   RETURNS DECIMAL(18,6)
+--   AS
+--   BEGIN
+--       RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
+--                      WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
+--                      ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
+--   END
+--   GO
+--   -- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
+--   -- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
+--   -- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
+--   CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
+--   RETURNS DECIMAL(18,6)
+--   AS
+--   BEGIN
+--       RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
+--                                  WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
+--                                  ORDER BY [Active] DESC, [ID]), 1)
+--   END
+--   GO
+--   -- shared with transport: a UTC date and time in a time zone's local time (dbo.ConvertFromUTCDate(date, TimeZoneID,
+--   -- Offset, DSTUsedFlag), clsQA_Answer, clsPreTripAnswerLine, clsWorkDiaryLine): the zone's offset in hours, one hour
+--   -- more when the zone uses daylight saving and a [TimeZoneDSTDate] period of the zone holds the date, as
+--   -- clsTimeZone.GetOffset reckons it.
+--   CREATE FUNCTION dbo.ConvertFromUTCDate (@UTCDate DATETIME, @TimeZoneID INT, @Offset FLOAT, @DSTUsedFlag INT)
+--   RETURNS DATETIME
+--   AS
+--   BEGIN
+--       RETURN DATEADD(minute, CAST(ROUND((@Offset
+--                  + CASE WHEN @DSTUsedFlag = 1 AND EXISTS (SELECT 1 FROM [TimeZoneDSTDate]
+--                                                           WHERE [TimeZoneID] = @TimeZoneID
+--                                                             AND [StartDate] <= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate)
+--                                                             AND [EndDate] >= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate))
+--                         THEN 1 ELSE 0 END) * 60, 0) AS INT), @UTCDate)
+--   END
+--   GO
+--   -- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
+--   -- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
+--   -- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
+--   -- its own formula is costed through that formula's lines instead), over the units a base batch makes (BaseQty in the
+--   -- formula's unit, turned into the product's stock unit). Labour and overhead: the default procedure's hours for the
+--   -- product per base batch at the direct and overhead hourly rates of the formula's default work centre, over the same
+--   -- units. External: 0 (a formula has no outside processes). @BestListOnly and @ShowZeroCosts are the list's display
+--   -- choices: with @ShowZeroCosts 0 a product whose costs are all 0 gives no row.
+--   CREATE FUNCTION dbo.GetFormulaCosts (@ProductID INT, @CostDate DATETIME, @DrillDown INT, @BestListOnly INT,
+--                                        @ShowZeroCosts INT, @PricingMethod INT, @CustomerID INT)
+--   RETURNS TABLE
+--   AS
+--   RETURN
+--       WITH [Lines] ([ProductID], [Factor], [IsPackaging], [Depth]) AS (
+--           SELECT [L].[ProductID], CAST([L].[Quantity] AS FLOAT), [L].[IsPackaging], 1
+--           FROM [Product] [P]
+--           INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [P].[FormulaID] AND [L].[ProductID] > 0
+--           WHERE [P].[ID] = @ProductID
+--           UNION ALL
+--           SELECT [L].[ProductID], [X].[Factor] * [L].[Quantity] / [F].[BaseQty], [X].[IsPackaging], [X].[Depth] + 1
+--           FROM [Lines] [X]
+--           INNER JOIN [Product] [P] ON [P].[ID] = [X].[ProductID] AND [P].[FormulaID] > 0
+--           INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
+--           INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [F].[ID] AND [L].[ProductID] > 0
+--           WHERE @DrillDown = 1 AND [X].[Depth] < 20
+--       ),
+--       [Costed] ([IsPackaging], [Cost]) AS (
+--           SELECT [X].[IsPackaging],
+--                  [X].[Factor] * ISNULL(CASE WHEN @PricingMethod = 1 THEN
+--                                            (SELECT TOP 1 [CPC].[CostPrice] FROM [CustomerProductCost] [CPC]
+--                                             WHERE [CPC].[CustomerID] = @CustomerID AND [CPC].[ProductID] = [X].[ProductID] AND [CPC].[EffectiveDate] <= @CostDate
+--                                             ORDER BY [CPC].[EffectiveDate] DESC, [CPC].[ID] DESC)
+--                                        END, dbo.GetProductCost([X].[ProductID], @CostDate))
+--           FROM [Lines] [X]
+--           WHERE NOT (@DrillDown = 1 AND EXISTS (SELECT 1 FROM [Product] [P2]
+--                                                 INNER JOIN [FML_Formula] [F2] ON [F2].[ID] = [P2].[FormulaID] AND [F2].[BaseQty] > 0
+--                                                 INNER JOIN [FML_FormulaLine] [L2] ON [L2].[FormulaID] = [F2].[ID] AND [L2].[ProductID] > 0
+--                                                 WHERE [P2].[ID] = [X].[ProductID]))
+--       ),
+--       [Batch] ([ProductID], [Units], [LabourHours], [OverheadHours], [DirectHour], [OverheadHour]) AS (
+--           SELECT [P].[ID],
+--                  [F].[BaseQty] * ISNULL((SELECT TOP 1 [U].[ConversionQty] FROM [ProdAltUOM] [U] WHERE [U].[ProductID] = [P].[ID] AND [U].[UOMID] = [F].[UOMID] ORDER BY [U].[Active] DESC, [U].[ID]), 1),
+--                  ISNULL((SELECT TOP 1 [PFP].[LabourHours] FROM [FML_Procedure] [PR]
+--                          INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
+--                          WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
+--                  ISNULL((SELECT TOP 1 [PFP].[OverheadHours] FROM [FML_Procedure] [PR]
+--                          INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
+--                          WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
+--                  ISNULL((SELECT TOP 1 [WC].[DirectHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
+--                          WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0),
+--                  ISNULL((SELECT TOP 1 [WC].[OverheadHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
+--                          WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0)
+--           FROM [Product] [P]
+--           INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
+--           WHERE [P].[ID] = @ProductID
+--       )
+--       SELECT [B].[ProductID],
+--              ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 0), 0) / [B].[Units] AS [MaterialCost],
+--              [B].[LabourHours] * [B].[DirectHour] / [B].[Units] AS [LabourCost],
+--              [B].[OverheadHours] * [B].[OverheadHour] / [B].[Units] AS [OverheadCost],
+--              ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 1), 0) / [B].[Units] AS [PackagingCost],
+--              CAST(0 AS FLOAT) AS [ExternalCost]
+--       FROM [Batch] [B]
+--       WHERE [B].[Units] > 0
+--         AND (@ShowZeroCosts = 1 OR ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C]), 0) + [B].[LabourHours] * [B].[DirectHour] + [B].[OverheadHours] * [B].[OverheadHour] > 0)
+--   GO
+--   -- The theoretical unit costs of a product made by a bill of materials (SELECT * FROM dbo.GetBOMProducts(BOMID, date,
+--   -- 1, 1) in clsMFG_CostUpdate): one row for the BOM's product. Material: every component at the foot of the BOM's tree
+--   -- at its cost on the date, times the quantities down its branch. With @IncludeRouting 1 labour and overhead come from
+--   -- the operations of the BOM's default routing: set-up hours spread over the routing's batch size plus fabrication
+--   -- hours, at the direct and overhead hourly rates of each operation's work centre; operations at an offsite work
+--   -- centre give their process unit cost as the external cost instead. @SummaryOnly 1 (the only value its callers pass)
+--   -- gives that one row.
+--   CREATE FUNCTION dbo.GetBOMProducts (@BOMID INT, @CostDate DATETIME, @SummaryOnly INT, @IncludeRouting INT)
+--   RETURNS TABLE
+--   AS
+--   RETURN
+--       WITH [Tree] ([ID], [ProductID], [Factor], [Depth]) AS (
+--           SELECT [BP].[ID], [BP].[ProductID], CAST(1 AS FLOAT), 0
+--           FROM [MFG_BOMProcess] [BP]
+--           WHERE [BP].[BOMID] = @BOMID AND [BP].[ParentID] = 0
+--           UNION ALL
+--           SELECT [C].[ID], [C].[ProductID], [T].[Factor] * [C].[Quantity], [T].[Depth] + 1
+--           FROM [Tree] [T]
+--           INNER JOIN [MFG_BOMProcess] [C] ON [C].[ParentID] = [T].[ID] AND [C].[BOMID] = @BOMID AND [C].[ID] <> [T].[ID]
+--           WHERE [T].[Depth] < 20
+--       ),
+--       [Operations] ([Hours], [DirectHour], [OverheadHour], [Offsite], [ProcessUnitCost]) AS (
+--           SELECT [O].[SetupHours] / CASE WHEN [R].[BatchSize] > 0 THEN [R].[BatchSize] ELSE 1 END + [O].[FabricationHours],
+--                  [WC].[DirectHour], [WC].[OverheadHour], [WC].[Offsite], [O].[ProcessUnitCost]
+--           FROM [MFG_RoutingDetail] [R]
+--           INNER JOIN [MFG_RoutingOperation] [O] ON [O].[RoutingDetailID] = [R].[ID]
+--           INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [O].[WorkCentreID]
+--           WHERE [R].[BOMID] = @BOMID AND [R].[DefaultEntry] = 1 AND [R].[Active] = 1 AND @IncludeRouting = 1
+--       )
+--       SELECT [B].[ProductID],
+--              ISNULL((SELECT SUM([T].[Factor] * dbo.GetProductCost([T].[ProductID], @CostDate)) FROM [Tree] [T]
+--                      WHERE [T].[Depth] > 0 AND NOT EXISTS (SELECT 1 FROM [MFG_BOMProcess] [K] WHERE [K].[ParentID] = [T].[ID] AND [K].[BOMID] = @BOMID AND [K].[ID] <> [T].[ID])), 0) AS [MaterialCost],
+--              ISNULL((SELECT SUM([O].[Hours] * [O].[DirectHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [LabourCost],
+--              ISNULL((SELECT SUM([O].[Hours] * [O].[OverheadHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [OverheadCost],
+--              ISNULL((SELECT SUM([O].[ProcessUnitCost]) FROM [Operations] [O] WHERE [O].[Offsite] <> 0), 0) AS [ExternalCost]
+--       FROM [MFG_BOM] [B]
+--       WHERE [B].[ID] = @BOMID AND @SummaryOnly = 1
+--   GO
+-- Stored statement grdStockPutawayBatchBin (clsPutAwayBatchBin.GetPutAwayBatchBins): the batches and bins of a put-away
+-- (%PutAwayID%), every column Populate_WMS_PutAwayBatchBin reads, with the product and bin the grid shows (%LangID%).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdStockPutawayBatchBin',
+    'SELECT PBB.[ID], PBB.[PutAwayID], PBB.[PrincipalID], PBB.[ProductID], Product.[Code] AS [ProductCode],
+        CASE WHEN Product_ML.[ID] IS NULL THEN Product.[LongDescription] ELSE Product_ML.[LongDescription] END AS [ProductDescription],
+        PBB.[SerialBatch], PBB.[GradeID], PBB.[UseByDate], PBB.[MfgDate], PBB.[StockQty], PBB.[PickedQty],
+        PBB.[BinLocationID], BIN.[Code] AS [BinLocationCode], PBB.[UOMID], PBB.[PackageID], PBB.[MixName], PBB.[IssueNo]
+    FROM [WMS_PutAwayBatchBin] PBB
+    LEFT JOIN [Product] ON Product.[ID] = PBB.[ProductID]
+    LEFT JOIN [Product_ML] ON (Product_ML.[ProductID] = Product.[ID] AND Product_ML.[LanguageID] = %LangID%)
+    LEFT JOIN [WMS_BinLocation] BIN ON BIN.[ID] = PBB.[BinLocationID]
+    WHERE PBB.[PutAwayID] = %PutAwayID%',
+    'PBB.[ID]', 0, 0, 0, 0, 0, 'The batches and bins of one put-away', 'Put-away batches')
+GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
+-- POS: the activity log of the tills (POSActivityID an EnumPOSActivityLog), the screens' controls (click functions,
+-- functions, grids, images, labels, text boxes, tree lists, each on a POSGroup), products and their groups, parked
+-- sales and the terminal groups.
+CREATE TABLE [POSActivityLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [POSActivityID] INT NOT NULL DEFAULT 0,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [ActivityTime] DATETIME NULL,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSClickFunction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [Sequence] INT NOT NULL DEFAULT 0,
+    [ClickFunction] NVARCHAR(255) NULL,
+    [ApplyToObject] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [POSFunction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSGrid] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SQLStatementName] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSImage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSLabel] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSParkedSalesOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [MachineName] NVARCHAR(255) NULL,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ParkedDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [POSProduct] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [SQLFilter] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [POSProductGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSProductID] INT NOT NULL DEFAULT 0,
+    [POSGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [POSTerminalGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [POSTextbox] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [POSTreeList] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [POSGroupID] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- Postcodes and suburbs, and the pickup/delivery area each suburb falls in (per customer in PostCodeToDeliveryAreaCustomer).
+CREATE TABLE [Postcode] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Postcode] NVARCHAR(255) NULL,
+    [Suburb] NVARCHAR(255) NULL,
+    [State] NVARCHAR(255) NULL,
+    [StateID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CountryID] INT NOT NULL DEFAULT 0,
+    [PostcodeTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PostCodeToDeliveryArea] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Suburb] NVARCHAR(255) NULL,
+    [PostCode] NVARCHAR(255) NULL,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PostCodeToDeliveryAreaCustomer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PostCodeToDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [DateCreated] DATETIME NULL
+)
+GO
+-- Tills, their registrations on a machine, the float counted into a register, and the till's transactions;
+-- vouchers (gift cards) with their transactions; loyalty customers and their cards.
+CREATE TABLE [Till] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [PrinterID] INT NOT NULL DEFAULT 0,
+    [CashDrawerID] INT NOT NULL DEFAULT 0,
+    [CashBalance] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CutPaperID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Created] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PettyCashBankAccountID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TillRegister] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillID] INT NOT NULL DEFAULT 0,
+    [MachineName] NVARCHAR(255) NULL,
+    [RegisterDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TillRegisterFloat] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [PaymentMethodID] INT NOT NULL DEFAULT 0,
+    [DenominationID] INT NOT NULL DEFAULT 0,
+    [IsClosingBalance] INT NOT NULL DEFAULT 0,
+    [Quantity] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [ApprovedBy] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TillTransaction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TillID] INT NOT NULL DEFAULT 0,
+    [TillRegisterID] INT NOT NULL DEFAULT 0,
+    [TransactionType] INT NOT NULL DEFAULT 0,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [TenderType] INT NOT NULL DEFAULT 0,
+    [Amount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TxnDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [DepositID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [Vouchers] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [VoucherNo] NVARCHAR(255) NULL,
+    [VoucherTypeID] INT NOT NULL DEFAULT 0,
+    [VoucherValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [IssueDate] DATETIME NULL,
+    [ExpiryDate] DATETIME NULL,
+    [RemainingValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [VoucherTxn] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [VoucherID] INT NOT NULL DEFAULT 0,
+    [TxnType] INT NOT NULL DEFAULT 0,
+    [TxnTypeID] INT NOT NULL DEFAULT 0,
+    [TxnValue] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TxnDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [LoyaltyCustomer] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [FirstName] NVARCHAR(255) NULL,
+    [Surname] NVARCHAR(255) NULL,
+    [AddressID] INT NOT NULL DEFAULT 0,
+    [Points] INT NOT NULL DEFAULT 0,
+    [PreferredStaffID] INT NOT NULL DEFAULT 0,
+    [TaxExempt] INT NOT NULL DEFAULT 0,
+    [Business] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [LoyaltyCustomerCard] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LoyaltyCustomerID] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Sales quotes and sales order templates: the same columns as SalesOrder, SalesOrderLine and SalesOrderExtraCharge
+-- (a quote's SalesOrderID is the order it became).
+CREATE TABLE [SalesOrder_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProspectID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPickupFlag] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [DestinationManAddress] INT NOT NULL DEFAULT 0,
+    [DestinationName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [DestinationContactName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationTelephoneNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [DeliveryTimeFrom] DATETIME NULL,
+    [DeliveryTimeTo] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [OperationalStatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
+    [AllowPartialBackorders] INT NOT NULL DEFAULT 0,
+    [Operator] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalSubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalTotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExciseDutyAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [ConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [TaxExemptFlag] INT NOT NULL DEFAULT 0,
+    [TaxExempt] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [IsDirectInvoice] INT NOT NULL DEFAULT 0,
+    [IsCreditNote] INT NOT NULL DEFAULT 0,
+    [CreditStock] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryRequired] INT NOT NULL DEFAULT 0,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField2] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField3] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrder_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [BackOrderNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderDate] DATETIME NULL,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [EmployeeID] INT NOT NULL DEFAULT 0,
+    [CustomerReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CustomerPickupFlag] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [DestinationManAddress] INT NOT NULL DEFAULT 0,
+    [DestinationName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [DestinationContactName] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationTelephoneNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DestinationAreaID] INT NOT NULL DEFAULT 0,
+    [DeliveryFlag] INT NOT NULL DEFAULT 0,
+    [DeliveryDate] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [OperationalStatusID] INT NOT NULL DEFAULT 0,
+    [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
+    [OrderPrinted] INT NOT NULL DEFAULT 0,
+    [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
+    [AllowPartialBackorders] INT NOT NULL DEFAULT 0,
+    [Operator] NVARCHAR(255) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExtraCharges] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExciseDutyAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [ConsignmentReference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DateEntered] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [SalesmanID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [TaxExemptFlag] INT NOT NULL DEFAULT 0,
+    [TaxExempt] NVARCHAR(255) NOT NULL DEFAULT '',
+    [CarrierID] INT NOT NULL DEFAULT 0,
+    [IsDirectInvoice] INT NOT NULL DEFAULT 0,
+    [IsCreditNote] INT NOT NULL DEFAULT 0,
+    [CreditStock] INT NOT NULL DEFAULT 0,
+    [CreditInvoiceID] INT NOT NULL DEFAULT 0,
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [InvoiceDate] DATETIME NULL,
+    [TaxTypeID] INT NOT NULL DEFAULT 0,
+    [DeliveryRequired] INT NOT NULL DEFAULT 0,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [TextField1] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField2] NVARCHAR(255) NOT NULL DEFAULT '',
+    [TextField3] NVARCHAR(255) NOT NULL DEFAULT '',
+    [FlagField1] INT NOT NULL DEFAULT 0,
+    [FlagField2] INT NOT NULL DEFAULT 0,
+    [SubcontractorID] INT NOT NULL DEFAULT 0,
+    [TransportModeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderLine_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BackOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineCompleted] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalUnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [ExciseID] INT NOT NULL DEFAULT 0,
+    [ExciseUnit] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LocalLineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Tint] NVARCHAR(255) NOT NULL DEFAULT '',
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [ConsolidPickingSlipID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscPercentage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [CataloguePrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PromotionPriceID] INT NOT NULL DEFAULT 0,
+    [KiloPriced] INT NOT NULL DEFAULT 0,
+    [TotalWeightEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PricingEffectiveID] INT NOT NULL DEFAULT 0,
+    [OnCostFreight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalVolume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceDiscPerc] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SystemPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualCost] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderLine_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [LineNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [LineTypeID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [BackOrderQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineCompleted] INT NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [ExciseID] INT NOT NULL DEFAULT 0,
+    [ExciseUnit] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ExciseRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtension] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Tint] NVARCHAR(255) NOT NULL DEFAULT '',
+    [InvoiceLineID] INT NOT NULL DEFAULT 0,
+    [ConsolidPickingSlipID] INT NOT NULL DEFAULT 0,
+    [SOHQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscPercentage] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [DespatchDate] DATETIME NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [CataloguePrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceInclTax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NOT NULL DEFAULT '',
+    [PromotionPriceID] INT NOT NULL DEFAULT 0,
+    [KiloPriced] INT NOT NULL DEFAULT 0,
+    [TotalWeightEntered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PricingEffectiveID] INT NOT NULL DEFAULT 0,
+    [OnCostFreight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalVolume] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ManualCost] INT NOT NULL DEFAULT 0,
+    [SystemPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PromoDiscValue] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UnitPriceDiscPerc] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderExtraCharge_Quote] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LocalChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscAmount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderExtraCharge_Template] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OnCostTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ManualOverride] INT NOT NULL DEFAULT 0
+)
+GO
+-- Sales orders: the audit of a line's price, quantity, unit and discount changes, and the bulk pick slips with
+-- their delivery runs.
+CREATE TABLE [SalesOrderLineAudit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderLineID] INT NOT NULL DEFAULT 0,
+    [DateChange] DATETIME NULL,
+    [PreviousPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NewPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PreviousOrdered] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [OrderedQty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PrevUOMID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [PrevDiscountPrec] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscountPerc] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderBulkSlip] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SlipNumber] NVARCHAR(255) NULL,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [DateWanted] DATETIME NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [PrintNumber] INT NOT NULL DEFAULT 0,
+    [PrintNeededFlag] INT NOT NULL DEFAULT 0,
+    [ManifestCounter] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SalesOrderBulkSlipDelivRun] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesOrderBulkSlipID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Customer orders: bulk pick slips, the log of changed fields, and the shipment details (packages) of an order
+-- (ReferenceTypeID, ReferenceID) with their labels.
+CREATE TABLE [CustomerOrderBulkSlip] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SlipNumber] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [DateRequired] DATETIME NULL,
+    [DateCreated] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0,
+    [PrintNeededFlag] INT NOT NULL DEFAULT 0,
+    [ManifestCounter] INT NOT NULL DEFAULT 0,
+    [PrintAscendingFlag] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedFlag] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedByUserID] INT NOT NULL DEFAULT 0,
+    [LabelsVerifiedDateTime] DATETIME NULL
+)
+GO
+CREATE TABLE [CustomerOrderChangeLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ChangedFieldID] INT NOT NULL DEFAULT 0,
+    [ValueBefore] NVARCHAR(255) NULL,
+    [ValueAfter] NVARCHAR(255) NULL,
+    [ReasonID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [DateUpdated] DATETIME NULL,
+    [DateSent] DATETIME NULL
+)
+GO
+CREATE TABLE [OrderShipmentDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [PackageWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Length] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Width] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Height] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Volume] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [OrderShipmentDetailLabel] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [OrderShipmentDetailID] INT NOT NULL DEFAULT 0,
+    [ItemNo] INT NOT NULL DEFAULT 0,
+    [Barcode] NVARCHAR(255) NULL,
+    [BarcodeFormatEnum] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase orders: the instructions printed on them, shipping details, landed cost details and their templates,
+-- cost updates with their charges, and the packages received.
+CREATE TABLE [PurchaseOrderInstruction] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Sorting] INT NOT NULL DEFAULT 0,
+    [IsDefault] INT NOT NULL DEFAULT 0,
+    [IsAutoPrint] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrintPosition] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedBy] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL,
+    [Instruction] NVARCHAR(MAX) NULL,
+    [UpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [PurchaseOrderShippingDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ShipmentID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [VesselName] NVARCHAR(255) NULL,
+    [DespatchDate] DATETIME NULL,
+    [DespatchPortID] INT NOT NULL DEFAULT 0,
+    [ArrivalPortID] INT NOT NULL DEFAULT 0,
+    [ETADate] DATETIME NULL,
+    [ArrivalDate] DATETIME NULL,
+    [BillOfLadingNumber] NVARCHAR(255) NULL,
+    [BillOfLadingDate] DATETIME NULL,
+    [CopyDocsReceived] DATETIME NULL,
+    [OriginalDocsReceived] DATETIME NULL,
+    [PassedOnDate] DATETIME NULL,
+    [PassedOnNote] NVARCHAR(MAX) NULL,
+    [CustomerDeliveryDate] DATETIME NULL,
+    [EnteredDate] DATETIME NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostMethodID] INT NOT NULL DEFAULT 0,
+    [CostMethodENum] INT NOT NULL DEFAULT 0,
+    [CostLevel] INT NOT NULL DEFAULT 0,
+    [CostBasis] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1IsPercent] INT NOT NULL DEFAULT 0,
+    [Rate2Multiply] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate3Divide] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CostResult] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostDetailTemplate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [IncotermID] INT NOT NULL DEFAULT 0,
+    [PurchaseCostID] INT NOT NULL DEFAULT 0,
+    [Rate1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate1IsPercent] INT NOT NULL DEFAULT 0,
+    [Rate2Multiply] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Rate3Divide] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [OrderTypeID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdate] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UpdateNo] NVARCHAR(255) NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdateExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderCostUpdateID] INT NOT NULL DEFAULT 0,
+    [CreditorInvoiceID] INT NOT NULL DEFAULT 0,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ApportionMethodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderCostUpdateLineExtraCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderCostUpdateID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [ProductCost] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ExtraChargeID] INT NOT NULL DEFAULT 0,
+    [ManualOverrideFlag] INT NOT NULL DEFAULT 0,
+    [ProductCostPerc] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseOrderPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase credits: packages, lines, each line's batches and the extra charges.
+CREATE TABLE [PurchaseCreditPackage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [CreatedAfterDespatch] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseCreditLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LineNumber] NVARCHAR(255) NULL,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [PurchaseCategoryID] INT NOT NULL DEFAULT 0,
+    [QtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineExtendedCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL,
+    [ManualPrice] INT NOT NULL DEFAULT 0,
+    [ProductDesc] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseCreditBatchDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [PurchaseCreditLineID] INT NOT NULL DEFAULT 0,
+    [QtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyCredited] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [QtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SOHQtyDespatched] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ProdWHBatchBinID] INT NOT NULL DEFAULT 0,
+    [SerialBatchID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [PurchaseCreditExtraCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseCreditID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargePriority] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTaxID] INT NOT NULL DEFAULT 0,
+    [TaxRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Comment] NVARCHAR(255) NULL,
+    [ManualOverride] INT NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Purchase requests turned into purchase orders: the run and the request lines it took.
+CREATE TABLE [PurchaseRequestToOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequestToOrderNo] NVARCHAR(255) NULL,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [RequestTypeID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductTypeID] INT NOT NULL DEFAULT 0,
+    [ReportGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PurchaseRequestToOrderLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [RequestToOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseRequestLineID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [PurchaseUOMID] INT NOT NULL DEFAULT 0,
+    [CostPrice] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- Sales forecast offsets by period, daily sales totals, and the minimum sales order of a customer (group) and
+-- product (group).
+CREATE TABLE [SalesForecastOffset] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PeriodID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ForecastOffsetQty] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DailySales] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SalesDate] DATETIME NULL,
+    [CashAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CreditAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ChequeAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EftposAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AccountInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [AccountPayments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalInvoices] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalGST] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalExcise] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GLPeriodID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_MinSalesOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerGroupID] INT NOT NULL DEFAULT 0,
+    [CustomerID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [Quantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Multiple] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Value] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EffectiveFrom] DATETIME NULL,
+    [EffectiveTo] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- The server queue: documents (ReferenceTypeEnum an eServerQueueReferenceType) whose processing clsServerQueue runs.
+CREATE TABLE [ServerQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL,
+    [ActionEnum] INT NOT NULL DEFAULT 0,
+    [CurrentlyProcessing] INT NOT NULL DEFAULT 0,
+    [NumberAttempts] INT NOT NULL DEFAULT 0,
+    [SuspendedFlag] INT NOT NULL DEFAULT 0,
+    [LastError] NVARCHAR(255) NULL,
+    [PrinterAreaID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'APP', 'Approved', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'COM', 'Completed', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'CAN', 'Cancelled', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'ENT', 'Entered', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'APP', 'Approved', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'SRC', 'Sourced', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'COM', 'Completed', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'CAN', 'Cancelled', 5)
+GO
+-- The purchase order types that the code knows by number (NumField1 holds ePurchaseOrderType).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'SUNDRY', 'Sundry order', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'INDENT', 'Indent', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'TRANSFER', 'Stock transfer', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4)
+GO
+-- Stored statements of purchase orders: an order's lines (the caller appends ORDER BY Order_By), its batches and its extra charges.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderBatches', 'SELECT [PurchaseOrderBatchDetail].* FROM [PurchaseOrderBatchDetail] WHERE [PurchaseOrderBatchDetail].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderBatchDetail].[PurchaseOrderLineID], [PurchaseOrderBatchDetail].[ID]', '', 'Purchase order batches')
+GO
+-- Stored statement of sales order templates: a template's lines with the stock of their products (the caller appends ORDER BY Order_By).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdSalesOrderLines_Template', 'SELECT * FROM ( SELECT [SalesOrderLine_Template].[ID] , [SalesOrderLine_Template].[SalesOrderID] , [SalesOrderLine_Template].[LineNumber] , [SalesOrderLine_Template].[LineTypeID] , [SalesOrderLine_Template].[ProductID] , [SalesOrderLine_Template].[ProductUOMID] , [SalesOrderLine_Template].[QtyOrdered] , [SalesOrderLine_Template].[SOHQtyOrdered] , [SalesOrderLine_Template].[QtyShipped] , [SalesOrderLine_Template].[SOHQtyShipped] , [SalesOrderLine_Template].[BackOrderQty] , [SalesOrderLine_Template].[LineCompleted] , [SalesOrderLine_Template].[UnitCost] , 0 AS [LocalUnitPrice] , [SalesOrderLine_Template].[TaxID] , [SalesOrderLine_Template].[ExciseID] , [SalesOrderLine_Template].[ExciseUnit] , [SalesOrderLine_Template].[ExciseRate] , [SalesOrderLine_Template].[TaxRate] , [SalesOrderLine_Template].[Tax] , [SalesOrderLine_Template].[LineTotal] , [SalesOrderLine_Template].[LineExtension] , 0 AS [LocalLineExtension] , [SalesOrderLine_Template].[Comment] , [SalesOrderLine_Template].[Tint] , [SalesOrderLine_Template].[InvoiceLineID] , [SalesOrderLine_Template].[ConsolidPickingSlipID] , [SalesOrderLine_Template].[SOHQuantity] , [SalesOrderLine_Template].[DiscPercentage] , [SalesOrderLine_Template].[DiscountAmount] , [SalesOrderLine_Template].[UnitPrice] , [SalesOrderLine_Template].[DespatchDate] , [SalesOrderLine_Template].[ManualPrice] , [SalesOrderLine_Template].[CataloguePrice] , 0 AS VoucherID , SalesOrder_Template.WarehouseID AS WarehouseID , 0 AS ConsignmentID , 0 AS OrigSalesOrderLineID , CASE WHEN Product.SundryItem = 1 THEN [SalesOrderLine_Template].[ProductDesc] ELSE ISNULL(Product_ML.LongDescription, Product.LongDescription) END AS ProductDesc , [SalesOrderLine_Template].[ProductID] AS [OrigProductID] , [SalesorderLine_Template].[PromotionPriceID] , [SalesorderLine_Template].[UnitPriceDiscPerc] , [SalesOrderLine_Template].[KiloPriced] , [SalesOrderLine_Template].[TotalWeightEntered] , [SalesOrderLine_Template].[PricingEffectiveID] , [SalesOrderLine_Template].[OnCostFreight] , [SalesOrderLine_Template].[TotalWeight] , [SalesOrderLine_Template].[TotalVolume] , [SalesOrderLine_Template].[SystemPrice] , [SalesOrderLine_Template].[PromoDiscValue] , [SalesOrderLine_Template].[ManualCost] , '''' as ColorRow , 0 AS ProductCostProvisionalFlag , 0 AS NonInventory , 0 AS PurchaseOrderLineID , '''' AS PurchaseOrderNo , [Product].[KiloPriced] as ProductKiloPriced , [Product].[AlwaysPackaged] , [Product].[PackSize] , [Product].[NonInventoryItem] AS NonInventoryItem , [Product].[ProductGroupID] , [Product].[ProductStyleID] , [Product].[Code] AS [ProductCode] , [ProductUOMParam].[Code] AS [ProductUOMCode] , [TaxParam].[Code] AS [TaxCode] , [Excise].[Code] AS [ExciseCode] , [Product].[TraceabilityID] , ISNULL([Product].[SundryItem], 0) AS SundryItem , [ProductUOM].[ConversionQty] AS UOMConvQty , [SalesOrderLine_Template].[QtyOrdered] AS [OrigQtyOrdered] , [SalesOrderLine_Template].[DespatchDate] AS [OrigDespatchDate] , [SalesOrderLine_Template].[QtyShipped] AS [OrigQtyShipped] , [SalesOrderLine_Template].[UnitPrice] AS [OrigUnitPrice] , [SalesOrderLine_Template].[ManualPrice] AS [OrigManualPrice] , [SalesOrderLine_Template].[ProductUOMID] AS [OrigProductUOMID] , [SalesOrderLine_Template].[DiscPercentage] AS [OrigDiscPercentage] , CASE WHEN SalesOrder_Template.IsCreditNote = 1 THEN 0 ELSE [SalesOrderLine_Template].[SOHQuantity] END AS [OrigSOHQuantity] , WMS_ProdWH.BinLocationID , [WMS_ProdWH].[SOHQty] - [WMS_ProdWH].[CommittedQty] - [WMS_ProdWH].[MFGCommittedQty] - [WMS_ProdWH].[StocktakeQty] AS AvailQty, [WMS_ProdWH].[SOHQty] AS StockSOHQty , [WMS_ProdWH].[OnOrderQty] + [WMS_ProdWH].[MFGOnOrderQty] AS StockOnOrderQty , [WMS_ProdWH].[CommittedQty] + [WMS_ProdWH].[MFGCommittedQty] AS StockCommittedQty , [WMS_ProdWH].[StocktakeQty] , [WMS_ProdWH].[MinOrderQty] , [WMS_ProdWH].[OrderMultiple] , CAST(0 AS BigInt) AS ProdWHBatchBinID , CASE WHEN [SalesOrderLine_Template].[QtyShipped] >= 0 THEN 1 ELSE 0 END AS DebitLine , 0 AS LitreUOMID , 0 AS LitreConversionQty , CASE WHEN [SalesOrderLine_Template].[ManualPrice] = 1 THEN [SalesOrderLine_Template].[UnitPrice] * (1 + ([SalesOrderLine_Template].[TaxRate] / 100)) ELSE 0.00 END AS UnitPriceInclTax , ProductUOM.UOMID AS ParamUOMID , ProductUOM_SOH.ID AS SOHProductUOMID , [ProductUOMParam_SOH].[Code] AS [SOHProductUOMCode] , CustProd.ProductCode AS [CustProdCode] , CustProd.ProductDescription AS [CustProdDesc] , 0 AS RequiresDelivery , '''' AS RequiresDeliveryDesc FROM [SalesOrderLine_Template] LEFT JOIN [SalesOrder_Template] ON SalesOrder_Template.ID = SalesOrderLine_Template.SalesOrderID LEFT JOIN [WMS_ProdWH] ON (WMS_ProdWH.WarehouseID = SalesOrder_Template.WarehouseID AND WMS_ProdWH.ProductID = SalesOrderLine_Template.ProductID AND WMS_ProdWH.PrincipalID = -1 ) LEFT JOIN [Product] ON [Product].[ID] = [SalesOrderLine_Template].[ProductID] LEFT JOIN [Product_ML] ON ([Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% ) LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [SalesOrderLine_Template].[ProductUOMID] LEFT JOIN [Param] AS [ProductUOMParam] ON [ProductUOMParam].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [ProductUOMParam_ML] ON ([ProductUOMParam_ML].[ParamID] = [ProductUOMParam].[ID] AND [ProductUOMParam_ML].[LanguageID] = %LangID% ) LEFT JOIN [ProdAltUOM] AS [ProductUOM_SOH] ON [ProductUOM_SOH].[ProductID] = [Product].[ID] AND [ProductUOM_SOH].[UOMID] = [Product].[SOH_UOMID] LEFT JOIN [Param] AS [ProductUOMParam_SOH] ON [ProductUOMParam_SOH].[ID] = [ProductUOM_SOH].[UOMID] LEFT JOIN [Param_ML] AS [ProductUOMParam_SOH_ML] ON ([ProductUOMParam_SOH_ML].[ParamID] = [ProductUOMParam_SOH].[ID] AND [ProductUOMParam_SOH_ML].[LanguageID] = %LangID% ) LEFT JOIN [Param] AS [TaxParam] ON [TaxParam].[ID] = [SalesOrderLine_Template].[TaxID] LEFT JOIN [Param_ML] AS [TaxParam_ML] ON ([TaxParam_ML].[ParamID] = [TaxParam].[ID] AND [TaxParam_ML].[LanguageID] = %LangID% ) LEFT JOIN [Param] AS [Excise] ON [Excise].[ID] = [SalesOrderLine_Template].[ExciseID] LEFT JOIN [Param_ML] AS [Excise_ML] ON ([Excise_ML].[ParamID] = [Excise].[ID] AND [Excise_ML].[LanguageID] = %LangID% ) LEFT JOIN [WMS_CustomerProduct] AS [CustProd] ON ( [CustProd].[ProductID] = [Product].[ID] AND [CustProd].[Active] = 1 AND [CustProd].[CustomerID] = SalesOrder_Template.CustomerID ) ) AS [SalesOrderLine_Template] WHERE [SalesOrderID] = %SalesOrderID%', '[LineNumber], [ID]', 'Sales order template lines')
+GO
+-- Stored statements of purchase credits: a credit's lines, their batches and its extra charges; and a purchase order's extra charges.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditProduct', 'SELECT [PurchaseCreditLine].[ID], [PurchaseCreditLine].[LineNumber], [PurchaseCreditLine].[PurchaseCreditID], [PurchaseCreditLine].[ProductID], [PurchaseCreditLine].[ProductUOMID], [PurchaseCreditLine].[PurchaseCategoryID], [PurchaseCreditLine].[QtyCredited], [PurchaseCreditLine].[SOHQtyCredited], [PurchaseCreditLine].[QtyDespatched], [PurchaseCreditLine].[SOHQtyDespatched], [PurchaseCreditLine].[UnitCost], [PurchaseCreditLine].[LineExtendedCost], [PurchaseCreditLine].[Tax], [PurchaseCreditLine].[LineTotal], [PurchaseCreditLine].[TaxID], [PurchaseCreditLine].[Notes], [PurchaseCreditLine].[ManualPrice], [PurchaseCreditLine].[ProductID] AS [OrigProductID], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseCreditLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode] FROM [PurchaseCreditLine] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseCreditLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseCreditLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditLine].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditLine].[ID]', '', 'Purchase credit lines')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditBatches', 'SELECT [PurchaseCreditBatchDetail].*, [WMS_ProdWHBatchBin].[BinLocationID] FROM [PurchaseCreditBatchDetail] LEFT JOIN [WMS_ProdWHBatchBin] ON [WMS_ProdWHBatchBin].[ID] = [PurchaseCreditBatchDetail].[ProdWHBatchBinID] WHERE [PurchaseCreditBatchDetail].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditBatchDetail].[PurchaseCreditLineID], [PurchaseCreditBatchDetail].[ID]', '', 'Purchase credit batches')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditExtraCharge', 'SELECT [PurchaseCreditExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseCreditExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseCreditExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditExtraCharges].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditExtraCharges].[ChargePriority], [PurchaseCreditExtraCharges].[ID]', '', 'Purchase credit extra charges')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderExtraCharges', 'SELECT [PurchaseOrderExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseOrderExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseOrderExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseOrderExtraCharges].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderExtraCharges].[ChargePriority], [PurchaseOrderExtraCharges].[ID]', '', 'Purchase order extra charges')
+GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
+-- Company information (clsCompanyInfo): the one row of the company's names, addresses ([Address]),
+-- contacts, ABN, GST type and bank account that every printout reads.
+CREATE TABLE [CompanyInfo] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [TradingName] NVARCHAR(255) NULL,
+    [PostalAddressID] INT NOT NULL DEFAULT 0,
+    [PostalContact] NVARCHAR(255) NULL,
+    [OperationAddressID] INT NOT NULL DEFAULT 0,
+    [OperationContact] NVARCHAR(255) NULL,
+    [TelephoneNo] NVARCHAR(50) NULL,
+    [FaxNo] NVARCHAR(50) NULL,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [ABN] NVARCHAR(50) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [GSTTypeID] INT NOT NULL DEFAULT 0,
+    [BankAccountID] INT NOT NULL DEFAULT 0,
+    [WebAddress] NVARCHAR(255) NULL,
+    [OperCurrencyID] INT NOT NULL DEFAULT 0,
+    [CompBranch] NVARCHAR(50) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Folders where documents are kept (clsDirectoryConfig): one row a DIRECTORY_TYPE parameter, whose
+-- NumField1 holds eDirectoryType.
+CREATE TABLE [DirectoryConfig] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DirectoryTypeID] INT NOT NULL DEFAULT 0,
+    [DirectoryPath] NVARCHAR(500) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('DIRECTORY_TYPE', 'DOCUMENT_TEMPLATE', 'Document templates', 1),
+    ('DIRECTORY_TYPE', 'DOCUMENT_MASTER', 'Documents', 2), ('DIRECTORY_TYPE', 'DRIVER_DOCUMENTS', 'Driver documents', 3),
+    ('DIRECTORY_TYPE', 'EMAIL_TEMPLATE', 'E-mail templates', 4), ('DIRECTORY_TYPE', 'CN_INVOICE_DOCUMENT', 'Consignment invoice documents', 5),
+    ('DIRECTORY_TYPE', 'CN_SCAN_FILE', 'Consignment scan files', 6), ('DIRECTORY_TYPE', 'DOCUMENT_STORAGE', 'Document storage', 7),
+    ('DIRECTORY_TYPE', 'CN_BARCODE_SCAN_FILE', 'Consignment barcode scan files', 8), ('DIRECTORY_TYPE', 'SERVICE_JOB_FILE', 'Service job files', 9),
+    ('DIRECTORY_TYPE', 'ISSUE_DOCUMENT', 'Issue documents', 10), ('DIRECTORY_TYPE', 'TMS_XML_FILE', 'Generated transport XML files', 11),
+    ('DIRECTORY_TYPE', 'CO_CONFIRMATION_FILE', 'Customer order confirmation files', 12), ('DIRECTORY_TYPE', 'REMOTE_SUPPORT', 'Remote support', 13),
+    ('DIRECTORY_TYPE', 'AUTO_TASK_IMPORTED', 'Files imported by automatic tasks', 14), ('DIRECTORY_TYPE', 'CONSIGNMENT_PHOTO', 'Consignment photos', 15)
+GO
+-- Languages (clsLanguage): the base tables hold the default language; RTL = 1 for right-to-left.
+CREATE TABLE [Language] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(20) NOT NULL DEFAULT '',
+    [Description] NVARCHAR(100) NOT NULL DEFAULT '',
+    [CultureInfoName] NVARCHAR(20) NOT NULL DEFAULT '',
+    [RTL] INT NOT NULL DEFAULT 0
+)
+GO
+INSERT INTO [Language] ([Code], [Description], [CultureInfoName], [RTL]) VALUES ('EN', 'English', 'en-AU', 0)
+GO
+-- Who created, saved or verified a record (clsUserUpdateLog): ReferenceTypeID names the kind of
+-- record, UserUpdateTypeID holds eUserUpdateType.
+CREATE TABLE [UserUpdateLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceSubID] INT NOT NULL DEFAULT 0,
+    [UserUpdateTypeID] INT NOT NULL DEFAULT 0,
+    [UpdateDate] DATETIME NULL,
+    [UpdateUserID] INT NOT NULL DEFAULT 0
+)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('USER_UPDATE_LOG_TYPE', 'CREATED', 'Created', 5),
+    ('USER_UPDATE_LOG_TYPE', 'SAVED', 'Saved', 10), ('USER_UPDATE_LOG_TYPE', 'SUPERVISOR', 'Supervisor saved', 20),
+    ('USER_UPDATE_LOG_TYPE', 'SECOND_SUPER', 'Second supervisor verification', 30), ('USER_UPDATE_LOG_TYPE', 'SIGNATURE', 'Signature image', 50)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('USER_UPDATE_LOG_REF_TYPE', 'FML_QA_ANSWERS', 'QA answers', 10),
+    ('USER_UPDATE_LOG_REF_TYPE', 'FML_QA_ANSWERS_LINE', 'QA answer lines', 11), ('USER_UPDATE_LOG_REF_TYPE', 'FML_QC_INTERVAL', 'QC interval records', 20),
+    ('USER_UPDATE_LOG_REF_TYPE', 'FML_QC_INTERVAL_LINE', 'QC interval record lines', 21), ('USER_UPDATE_LOG_REF_TYPE', 'FML_QC_CHECKPOINT', 'QC interval checkpoints', 22),
+    ('USER_UPDATE_LOG_REF_TYPE', 'FML_POSITIVE_RELEASE', 'Positive releases', 30), ('USER_UPDATE_LOG_REF_TYPE', 'TMS_QA_ANSWERS', 'Transport QA answers', 40),
+    ('USER_UPDATE_LOG_REF_TYPE', 'TMS_QA_ANSWERS_LINE', 'Transport QA answer lines', 41), ('USER_UPDATE_LOG_REF_TYPE', 'ADT_QA_ANSWERS_LINE', 'Audit QA answer lines', 51)
+GO
+-- Address corrections (clsAddressCorrection): a rule that replaces an entered name and address with its fixed form.
+CREATE TABLE [AddressCorrection] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Address] NVARCHAR(255) NULL,
+    [Suburb] NVARCHAR(255) NULL,
+    [PostCode] NVARCHAR(255) NULL,
+    [StateCode] NVARCHAR(255) NULL,
+    [CountryCode] NVARCHAR(255) NULL,
+    [NameFix] NVARCHAR(255) NULL,
+    [AddressFix] NVARCHAR(255) NULL,
+    [SuburbFix] NVARCHAR(255) NULL,
+    [PostCodeFix] NVARCHAR(255) NULL,
+    [StateIDFix] INT NOT NULL DEFAULT 0,
+    [CountryIDFix] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- The audit log's standard messages (clsAuditLog_StandardMessage), by source, action and old/new value.
+CREATE TABLE [AuditLog_StandardMessage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SourceEnum] INT NOT NULL DEFAULT 0,
+    [ActionEnum] INT NOT NULL DEFAULT 0,
+    [OldValue] NVARCHAR(255) NULL,
+    [NewValue] NVARCHAR(255) NULL,
+    [DefaultDescription] NVARCHAR(MAX) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Commands sent to devices on a serial port (clsComPortCommands), with the port's settings.
+CREATE TABLE [ComPortCommands] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [ComPort] NVARCHAR(255) NULL,
+    [BaudRate] NVARCHAR(255) NULL,
+    [Databits] NVARCHAR(MAX) NULL,
+    [Parity] NVARCHAR(255) NULL,
+    [StopBits] NVARCHAR(255) NULL,
+    [BufferSize] INT NOT NULL DEFAULT 0,
+    [ComMessage] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Created] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- CRM categories (clsCRM_Category) and the function groups allowed to use each one.
+CREATE TABLE [CRM_Category] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [CRM_Category_FunctionGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CRM_CategoryID] INT NOT NULL DEFAULT 0,
+    [FunctionGroupID] INT NOT NULL DEFAULT 0
+)
+GO
+-- The saved layout of a data map's design screen (clsDataMapDesignLayout): one row an attribute of a table of the map.
+CREATE TABLE [DataMapDesignLayout] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DataMapSelectID] INT NOT NULL DEFAULT 0,
+    [TableTypeEnum] INT NOT NULL DEFAULT 0,
+    [TableName] NVARCHAR(255) NULL,
+    [Attribute] NVARCHAR(255) NULL,
+    [Value] NVARCHAR(255) NULL
+)
+GO
+-- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name.
+CREATE TABLE [DG_UNIDInfo] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UNIDText] NVARCHAR(MAX) NULL,
+    [DGClassID] INT NOT NULL DEFAULT 0,
+    [DGClassText] NVARCHAR(MAX) NULL,
+    [DGProperShippingDescription] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Documents: files attached to support notes, CRM notes (DocumentMaster), other records (DocumentFile, DocumentStorage by DOC_STORAGE_REF_TYPE and DOCUMENT_STORAGE_CATEGORY), and the product documentation (clsDocumentation).
+CREATE TABLE [Document_Support_Note] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNoteID] INT NOT NULL DEFAULT 0,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [DocumentPath] NVARCHAR(255) NULL,
+    [DocumentName] NVARCHAR(255) NULL,
+    [CreateDate] DATETIME NULL
+)
+GO
+CREATE TABLE [DocumentMaster] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CRMNoteID] INT NOT NULL DEFAULT 0,
+    [CreateByID] INT NOT NULL DEFAULT 0,
+    [GroupID] INT NOT NULL DEFAULT 0,
+    [DocumentPath] NVARCHAR(255) NULL,
+    [DocumentName] NVARCHAR(255) NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [CreateDate] DATETIME NULL
+)
+GO
+CREATE TABLE [DocumentFile] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [LocalName] NVARCHAR(255) NULL,
+    [NameOnServer] NVARCHAR(255) NULL,
+    [DocumentFileType] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [SavedDate] DATETIME NULL,
+    [Version] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DocumentStorage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [CategoryID] INT NOT NULL DEFAULT 0,
+    [Filename] NVARCHAR(500) NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [Documentation] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocumentationNo] NVARCHAR(255) NULL,
+    [DocumentationType] INT NOT NULL DEFAULT 0,
+    [InternalUse] INT NOT NULL DEFAULT 0,
+    [Name] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [Documentation] NVARCHAR(255) NULL,
+    [ModuleID] INT NOT NULL DEFAULT 0,
+    [VersionStart] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [VersionEnd] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Status] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUpdatedID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL
+)
+GO
+-- Data transfer jobs (clsDT_Job): a job's steps (DT_Action, run in SequenceNo order); Action holds EnumActionType and TransferType EnumTransferType, named by the Enum column of DT_ActionType and DT_TransferType.
+CREATE TABLE [DT_Job] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [DT_Action] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Action] INT NOT NULL DEFAULT 0,
+    [SourceDirectory] NVARCHAR(255) NULL,
+    [SourceFile] NVARCHAR(255) NULL,
+    [TargetDirectory] NVARCHAR(255) NULL,
+    [TargetFile] NVARCHAR(255) NULL,
+    [SequenceNo] INT NOT NULL DEFAULT 0,
+    [IPAddress] NVARCHAR(255) NULL,
+    [PortNo] INT NOT NULL DEFAULT 0,
+    [UseSSLEncryption] INT NOT NULL DEFAULT 0,
+    [Username] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL,
+    [TransferType] INT NOT NULL DEFAULT 0,
+    [JobID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [DT_ActionType] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Description] NVARCHAR(MAX) NULL,
+    [Enum] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [DT_TransferType] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(50) NULL,
+    [Description] NVARCHAR(255) NULL,
+    [Enum] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+INSERT INTO [DT_ActionType] ([Code], [Description], [Enum], [Active]) VALUES ('FTP_UPLOAD', 'FTP Upload', 1, 1),
+    ('FTP_DOWNLOAD', 'FTP Download', 2, 1),
+    ('FTP_FILE_DELETE', 'FTP File Delete', 3, 1),
+    ('EMAIL_GETEMAIL', 'Email GetEmail', 4, 1),
+    ('EMAIL_SENDEMAIL', 'Email SendEmail', 5, 1),
+    ('FILE_ZIP', 'File Zip', 6, 1),
+    ('FILE_UNZIP', 'File Unzip', 7, 1),
+    ('FILE_COPY', 'File Copy', 8, 1),
+    ('FILE_MOVE', 'File Move', 9, 1),
+    ('FILE_DELETE', 'File Delete', 10, 1),
+    ('FOLDER_CREATE', 'Folder Create', 11, 1),
+    ('FOLDER_DELETE', 'Folder Delete', 12, 1),
+    ('WEBSERVICES_POST', 'WebServices Post', 13, 1),
+    ('WEBSERVICES_GET', 'WebServices Get', 14, 1),
+    ('FTP_FOLDER_DELETE', 'FTP Folder Delete', 15, 1),
+    ('FTP_FILE_MOVE', 'FTP File Move', 16, 1),
+    ('FTP_FOLDER_MOVE', 'FTP Folder Move', 17, 1),
+    ('FTP_FOLDER_CREATE', 'FTP Folder Create', 18, 1),
+    ('FILE_EXECUTE', 'File Execute', 19, 1),
+    ('EMAIL_EXTRACTATTACHMENT', 'Email ExtractAttachment', 20, 1),
+    ('FTP_DOWNLOAD_AND_REMOVE', 'FTP Download and Remove', 21, 1),
+    ('FTP_UPLOAD_AND_SAVE', 'FTP Upload and Save', 22, 1)
+GO
+INSERT INTO [DT_TransferType] ([Code], [Description], [Enum], [Active]) VALUES ('LOCAL_PC', 'Local PC', 0, 1),
+    ('FTP', 'FTP', 1, 1),
+    ('WINDOWSNETWORK', 'WindowsNetwork', 2, 1),
+    ('EMAIL', 'Email', 3, 1),
+    ('WEBSERVICES', 'WebServices', 4, 1),
+    ('DROPBOX', 'Dropbox', 5, 1),
+    ('GOOGLEDRIVE', 'GoogleDrive', 6, 1)
+GO
+-- The e-mail queue's addresses of each line with their own status, and its lines' attachments.
+CREATE TABLE [EmailLogLineAddress] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmailAddress] NVARCHAR(255) NULL,
+    [EmailLogLineID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [EmailLogLinesAttachment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [EmaiLlogLinesID] INT NOT NULL DEFAULT 0,
+    [FileName] NVARCHAR(255) NULL,
+    [FileSzie] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Attachment] VARBINARY(MAX) NULL
+)
+GO
+-- The report format a form or report prints with, by system module and report item (clsFormsReportFormat).
+CREATE TABLE [FormsReportFormat] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SystemModuleID] INT NOT NULL DEFAULT 0,
+    [ReportItemID] INT NOT NULL DEFAULT 0,
+    [UseReportFormatID] INT NOT NULL DEFAULT 0,
+    [DWZFormID] INT NOT NULL DEFAULT 0,
+    [DefaultOutputTypeID] INT NOT NULL DEFAULT 0,
+    [FormOverrideID] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Function groups (ICS_Security): a user group holds function groups, a function group holds functions.
+CREATE TABLE [FunctionGroup] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(100) NOT NULL DEFAULT '',
+    [Description] NVARCHAR(255) NULL
+)
+GO
+-- Help text of a screen's controls (clsHelpText), the product's and the client's own.
+CREATE TABLE [HelpText] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ControlName] NVARCHAR(255) NULL,
+    [icsDefault] NVARCHAR(255) NULL,
+    [icsClientSpecific] NVARCHAR(255) NULL,
+    [CustomisedByClient] NVARCHAR(255) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Images stored against a record (clsImageStore) and signatures captured for a document (clsSignatureImage).
+CREATE TABLE [ImageStore] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ImageContent] VARBINARY(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SignatureImage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ImageContent] VARBINARY(MAX) NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Import mappings (clsImportMapping): a saved mapping of an import file's columns, by type and reference.
+CREATE TABLE [ImportMapping] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [MappingType] INT NOT NULL DEFAULT 0,
+    [MappingData] NVARCHAR(MAX) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Numfield1] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Flagfield1] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedDate] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Sign-ins (clsLoginAudit): who signed in from which machine and version, and when they signed out.
+CREATE TABLE [LoginAudit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LogoutTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [IPAddress] NVARCHAR(255) NULL,
+    [MachineName] NVARCHAR(255) NULL,
+    [LoginTime] DATETIME NULL,
+    [VersionNumber] NVARCHAR(255) NULL
+)
+GO
+-- The menu tree (clsMenuStructure): each item's parent, position, level and type.
+CREATE TABLE [MenuStructure] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [MenuName] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [SortingPosition] INT NOT NULL DEFAULT 0,
+    [ParentID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastNTUserName] NVARCHAR(255) NULL,
+    [LastUpdatedID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [SuperUserOnly] INT NOT NULL DEFAULT 0,
+    [Level] INT NOT NULL DEFAULT 0,
+    [MenuItemTypeEnum] INT NOT NULL DEFAULT 0,
+    [CustomDocumentID] INT NOT NULL DEFAULT 0,
+    [CustomCreatedByID] INT NOT NULL DEFAULT 0,
+    [CustomDateCreated] DATETIME NULL,
+    [CustomUpdatedByID] INT NOT NULL DEFAULT 0,
+    [CustomDateUpdated] DATETIME NULL,
+    [SearchField1Text] NVARCHAR(MAX) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Opening times of a sender or receiver (clsOpenTimes) from a day and time to a day and time.
+CREATE TABLE [OpenTimes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Type] INT NOT NULL DEFAULT 0,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [StartDayEnum] INT NOT NULL DEFAULT 0,
+    [StartTime] DATETIME NULL,
+    [StartDayID] INT NOT NULL DEFAULT 0,
+    [EndDayEnum] INT NOT NULL DEFAULT 0,
+    [EndTime] DATETIME NULL,
+    [EndDayID] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(MAX) NULL,
+    [StartDayCode] NVARCHAR(255) NULL,
+    [EndDayCode] NVARCHAR(255) NULL
+)
+GO
+-- Parameter descriptions (ManageParameters): a parameter list's header and the meaning of each of its fields.
+CREATE TABLE [ParamDescHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ParamName] NVARCHAR(100) NOT NULL DEFAULT '',
+    [Description] NVARCHAR(255) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [ParamDescField] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ParamDescHeaderID] INT NOT NULL DEFAULT 0,
+    [FieldType] NVARCHAR(50) NULL,
+    [FieldCounter] INT NOT NULL DEFAULT 0,
+    [Description] NVARCHAR(255) NULL,
+    [RefParamID] INT NOT NULL DEFAULT 0,
+    [RefNonParamID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Print requests queued for the print server (clsPrintRequest), and reprints with their reason (clsRePrintAuditLog).
+CREATE TABLE [PrintRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [RequestDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [PrinterID] INT NOT NULL DEFAULT 0,
+    [PrinterAreaID] INT NOT NULL DEFAULT 0,
+    [Copies] INT NOT NULL DEFAULT 0,
+    [LastUpdatedBy] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [RePrintAuditLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReportItem] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ReprintReasonID] INT NOT NULL DEFAULT 0,
+    [ManualReason] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [AuthorisationUserID] INT NOT NULL DEFAULT 0,
+    [PrintWhen] DATETIME NULL,
+    [PrintCount] INT NOT NULL DEFAULT 0
+)
+GO
+-- Release notes (clsReleaseNote) of each change.
+CREATE TABLE [ReleaseNotes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TFSChangeSetID] INT NOT NULL DEFAULT 0,
+    [DeveloperText] NVARCHAR(MAX) NULL,
+    [ClientText] NVARCHAR(MAX) NULL,
+    [clientprefs] NVARCHAR(MAX) NULL,
+    [ChangeDate] DATETIME NULL,
+    [VersionNo] NVARCHAR(255) NULL,
+    [ModuleName] NVARCHAR(255) NULL,
+    [UserName] NVARCHAR(255) NULL,
+    [Screen] NVARCHAR(255) NULL,
+    [Bug] INT NOT NULL DEFAULT 0,
+    [QANotes] NVARCHAR(MAX) NULL,
+    [LPTaskURL] NVARCHAR(255) NULL,
+    [ICSSupportNo] NVARCHAR(255) NULL
+)
+GO
+-- Saved selections (clsSelectionHeader) and their field values (clsSelectionDetail).
+CREATE TABLE [SelectionHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ProgramsReference] NVARCHAR(255) NULL,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [SelectionDetail] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SelectionHeaderID] INT NOT NULL DEFAULT 0,
+    [ProgramsFieldName] NVARCHAR(255) NULL,
+    [FieldDescription] NVARCHAR(MAX) NULL,
+    [Value1] NVARCHAR(255) NULL,
+    [Value2] NVARCHAR(255) NULL,
+    [Value3] NVARCHAR(255) NULL,
+    [Value4] NVARCHAR(255) NULL,
+    [Value5] NVARCHAR(255) NULL,
+    [Value6] NVARCHAR(255) NULL,
+    [SelectionType] NVARCHAR(255) NULL,
+    [Value1ID] INT NOT NULL DEFAULT 0,
+    [Value2ID] INT NOT NULL DEFAULT 0,
+    [Value3ID] INT NOT NULL DEFAULT 0,
+    [Value4ID] INT NOT NULL DEFAULT 0,
+    [Value5ID] INT NOT NULL DEFAULT 0,
+    [Value6ID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SysMessage] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- The SMS log's lines: one message sent to one telephone number, with the gateway's message ID.
+CREATE TABLE [SMSLogLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LastUpdated] DATETIME NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ExternalMessageID] NVARCHAR(MAX) NULL,
+    [ErrorMessage] NVARCHAR(MAX) NULL,
+    [SMSLogID] INT NOT NULL DEFAULT 0,
+    [TelephoneNo] NVARCHAR(255) NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [AttemptNumber] INT NOT NULL DEFAULT 0
+)
+GO
+-- SQL triggers kept in the database (clsSQL_Triggers).
+CREATE TABLE [SQL_Triggers] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Name] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [SQL_Statement] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [DateEntered] DATETIME NULL,
+    [ReleaseFromBase] INT NOT NULL DEFAULT 0,
+    [ReleaseFromCustomerHere] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Support notes' activity periods (clsSupportActivityHistory).
+CREATE TABLE [SupportActivityHistory] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SupportNoteID] INT NOT NULL DEFAULT 0,
+    [StartDate] DATETIME NULL,
+    [EndDate] DATETIME NULL,
+    [StatusChangedByID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Scheduled data syncs between databases (clsSYN_*): the databases, the jobs, their schedules, each run's log and the records it sent.
+CREATE TABLE [SYN_Database] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [DBServerAddress] NVARCHAR(255) NULL,
+    [DBServerPortNo] NVARCHAR(255) NULL,
+    [DBName] NVARCHAR(255) NULL,
+    [DBUserName] NVARCHAR(255) NULL,
+    [DBUserPassword] NVARCHAR(255) NULL,
+    [DatabaseGroupID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SYN_Job] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [DBReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [DBReferenceID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [SQLStatement] NVARCHAR(MAX) NULL,
+    [Notes] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SYN_Schedule] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [FrequencyTypeID] INT NOT NULL DEFAULT 0,
+    [Frequency] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SYN_JobLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JobID] INT NOT NULL DEFAULT 0,
+    [ScheduleID] INT NOT NULL DEFAULT 0,
+    [DatabaseID] INT NOT NULL DEFAULT 0,
+    [StartDateTime] DATETIME NULL,
+    [EndDateTime] DATETIME NULL,
+    [RecordCount] INT NOT NULL DEFAULT 0,
+    [Successful] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [SYN_Records] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [JogLogID] INT NOT NULL DEFAULT 0,
+    [ReferenceTypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [SyncDateTime] DATETIME NULL
+)
+GO
+-- Sync: the fix scripts run at the sites, each sync's log, and the last GUID got and posted per class and warehouse (clsSyncLogStatus).
+CREATE TABLE [SyncFixScripts] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [LastExecuted] DATETIME NULL,
+    [GUID] UNIQUEIDENTIFIER NULL,
+    [Name] NVARCHAR(255) NULL,
+    [SQLStatement] NVARCHAR(MAX) NULL,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [SyncLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SyncConfigID] INT NOT NULL DEFAULT 0,
+    [SyncDateTime] DATETIME NULL,
+    [Result] INT NOT NULL DEFAULT 0,
+    [RecordsUpdated] INT NOT NULL DEFAULT 0,
+    [Message] NVARCHAR(MAX) NULL,
+    [LastSyncDateTime] DATETIME NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [SyncLogStatus] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ClassName] NVARCHAR(255) NULL,
+    [LastGetSyncGUID] UNIQUEIDENTIFIER NULL,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [SyncStatus] INT NOT NULL DEFAULT 0,
+    [LastPostSyncGUID] UNIQUEIDENTIFIER NULL,
+    [SyncConfigID] INT NOT NULL DEFAULT 0,
+    [SyncRequestDateTime] DATETIME NULL,
+    [LastGetSyncDateTime] DATETIME NULL,
+    [LastPostSyncDateTime] DATETIME NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- The task scheduler's automated tests (clsTaskSchedulerTestConfiguration).
+CREATE TABLE [SYS_TaskScheduleAutomatedTestConfiguration] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TestName] NVARCHAR(255) NULL,
+    [XMLSettingsFileName] NVARCHAR(255) NULL,
+    [Database] NVARCHAR(255) NULL,
+    [SchedulerInstance] NVARCHAR(255) NULL,
+    [TaskName] NVARCHAR(255) NULL,
+    [ClassName] NVARCHAR(255) NULL,
+    [InputFilePath] NVARCHAR(255) NULL,
+    [OutputFilePath] NVARCHAR(255) NULL,
+    [CompareOutputFilePath] NVARCHAR(255) NULL,
+    [ClientName] NVARCHAR(255) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Task runs (clsTaskHeader) with their exceptions, the actions queued for tasks, and the column mappings of an imported file by task and principal.
+CREATE TABLE [TaskHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TaskTypeID] INT NOT NULL DEFAULT 0,
+    [TaskScheduleID] INT NOT NULL DEFAULT 0,
+    [ProcessStart] DATETIME NULL,
+    [ProcessEnd] DATETIME NULL,
+    [FileName] NVARCHAR(255) NULL,
+    [Processed] INT NOT NULL DEFAULT 0,
+    [Exceptions] INT NOT NULL DEFAULT 0,
+    [Warnings] INT NOT NULL DEFAULT 0,
+    [Report] NVARCHAR(255) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TaskException] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TaskHeaderID] INT NOT NULL DEFAULT 0,
+    [FileLineNo] INT NOT NULL DEFAULT 0,
+    [Exception] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [TaskActions] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ActionType] INT NOT NULL DEFAULT 0,
+    [ReferenceType] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [Status] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [ProcessedDate] DATETIME NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [TaskColumnMappingHeader] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ScheduledTaskID] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [FileFormat] NVARCHAR(255) NULL,
+    [CreatedDate] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUpdatedByID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [TaskColumnMapping] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [HeaderID] INT NOT NULL DEFAULT 0,
+    [ColumnID] INT NOT NULL DEFAULT 0,
+    [ColumnIn] NVARCHAR(255) NULL
+)
+GO
+-- Third-party documents (invoices received from others) and their lines.
+CREATE TABLE [ThirdPartyDocument] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [DocumentStorageCatID] INT NOT NULL DEFAULT 0,
+    [InvoiceNumber] NVARCHAR(255) NULL,
+    [InvoiceDate] DATETIME NULL,
+    [OurDocReferenceType] INT NOT NULL DEFAULT 0,
+    [OurDocReferenceID] INT NOT NULL DEFAULT 0,
+    [OurDebtorID] INT NOT NULL DEFAULT 0,
+    [Warehouse] NVARCHAR(255) NULL,
+    [BillToAccount] NVARCHAR(255) NULL,
+    [Carrier] NVARCHAR(255) NULL,
+    [OrderNumber] NVARCHAR(255) NULL,
+    [SalesRep] NVARCHAR(255) NULL,
+    [PaymentTerms] NVARCHAR(255) NULL,
+    [DueDateText] NVARCHAR(MAX) NULL,
+    [BillToName] NVARCHAR(255) NULL,
+    [BillToAddressID] INT NOT NULL DEFAULT 0,
+    [BillToContactName] NVARCHAR(255) NULL,
+    [BillToTelephoneNo] NVARCHAR(255) NULL,
+    [DestinationName] NVARCHAR(255) NULL,
+    [DestinationAddressID] INT NOT NULL DEFAULT 0,
+    [HeaderNote] NVARCHAR(MAX) NULL,
+    [FooterNote] NVARCHAR(MAX) NULL,
+    [CreatePDF] INT NOT NULL DEFAULT 0,
+    [LinkedToDocReference] INT NOT NULL DEFAULT 0,
+    [Currency] NVARCHAR(255) NULL,
+    [DiscountPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [DiscountTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [DateCreated] DATETIME NULL
+)
+GO
+CREATE TABLE [ThirdPartyDocumentLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ThirdPartyDocumentID] INT NOT NULL DEFAULT 0,
+    [ProductNumber] NVARCHAR(255) NULL,
+    [ProductDescription] NVARCHAR(MAX) NULL,
+    [ProductWarehouse] NVARCHAR(255) NULL,
+    [Quantity] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UnitOfMeasure] NVARCHAR(255) NULL,
+    [UnitPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [PriceUOM] NVARCHAR(255) NULL,
+    [DiscountPercent] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TaxTotal] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [TotalAmount] DECIMAL(18,4) NOT NULL DEFAULT 0
+)
+GO
+-- Users' preferences: colours and menu delay (clsUserPreferences), the printer of each report item (clsUserPrinterPreferences), and the work centres a user may work in (clsUserWorkCentre).
+CREATE TABLE [UserPreferences] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ColourString] NVARCHAR(255) NULL,
+    [MenuHoverDelay] INT NOT NULL DEFAULT 0,
+    [UseMenuHoverDelay] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [UserPrinterPreferences] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [ReportItemID] INT NOT NULL DEFAULT 0,
+    [Destination] INT NOT NULL DEFAULT 0,
+    [PrinterName] NVARCHAR(255) NULL
+)
+GO
+CREATE TABLE [UserWorkCentre] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [WorkCentreID] INT NOT NULL DEFAULT 0,
+    [AllowViewJobs] INT NOT NULL DEFAULT 0,
+    [AllowCompleteJobs] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0
+)
+GO
+-- Web users of the customer portal (clsWebUser) and their password reset requests.
+CREATE TABLE [WebUser] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserName] NVARCHAR(255) NULL,
+    [Password] NVARCHAR(255) NULL,
+    [DisplayName] NVARCHAR(255) NULL,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [HidePricing] INT NOT NULL DEFAULT 0,
+    [ViewUserOwnConsignment] INT NOT NULL DEFAULT 0,
+    [ConsignPrefixID] INT NOT NULL DEFAULT 0,
+    [ReadOnlyWMS] INT NOT NULL DEFAULT 0,
+    [ReadOnlyTMS] INT NOT NULL DEFAULT 0,
+    [AllowAddressEdit] INT NOT NULL DEFAULT 0,
+    [FunctionGroupID] INT NOT NULL DEFAULT 0,
+    [FailedLoginAttempts] INT NOT NULL DEFAULT 0,
+    [ShowOnlyLinkedReceiversFlag] INT NOT NULL DEFAULT 0,
+    [ShowChildRecords] INT NOT NULL DEFAULT 0,
+    [ReadOnlyIMS] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WebUserPasswordRequest] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WebUserID] INT NOT NULL DEFAULT 0,
+    [RequestID] UNIQUEIDENTIFIER NULL,
+    [RequestDateTime] DATETIME NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Widgets (clsWidget) and their lines.
+CREATE TABLE [Widget] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 0,
+    [EnteredByID] INT NOT NULL DEFAULT 0,
+    [DateEntered] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL
+)
+GO
+CREATE TABLE [WidgetLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [WidgetID] INT NOT NULL DEFAULT 0,
+    [Textifled1] NVARCHAR(MAX) NULL,
+    [ProductID] INT NOT NULL DEFAULT 0
+)
+GO
+-- System notes (cls_SystemNotes) against a record, and screen texts (SysData).
+CREATE TABLE [SystemNotes] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [TypeID] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [EnteredDate] DATETIME NULL,
+    [RequiredDate] DATETIME NULL,
+    [CompletedDate] DATETIME NULL,
+    [ItemDesc] NVARCHAR(255) NULL,
+    [ItemDetail] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdatedByUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [SysData] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FormName] NVARCHAR(255) NULL,
+    [ObjectName] NVARCHAR(255) NULL,
+    [Description] NVARCHAR(MAX) NULL,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0,
+    [IsModified] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+-- Errors logged by the programs (cls_Error), and users' saved grid layouts (clsGridLayouts, which numbers its own rows).
+CREATE TABLE [ErrorLog] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL,
+    [ErrorMsg] NVARCHAR(255) NULL,
+    [Source] NVARCHAR(255) NULL,
+    [GUID] UNIQUEIDENTIFIER NULL
+)
+GO
+CREATE TABLE [GridLayouts] (
+    [ID] INT NOT NULL PRIMARY KEY,
+    [UniqueViewName] NVARCHAR(255) NULL,
+    [Layout] NVARCHAR(MAX) NULL,
+    [UserCode] NVARCHAR(255) NULL,
+    [Department] NVARCHAR(255) NULL,
+    [FormName] NVARCHAR(255) NULL,
+    [GridName] NVARCHAR(255) NULL
+)
+GO
+-- Mail-merge statements (clsMailMerge): the fields a mail template merges for a document; the
+-- EXPORT_MAILING_TYPE parameter names its statement in TextField1, and the run appends " WHERE [ID] = <document>".
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_CRM_NOTES',
+    'SELECT * FROM (SELECT N.[ID], N.[TxnNo], N.[TxnDate], N.[Contact], N.[Reference], N.[Detail], N.[FollowupDate], N.[NextDueDate], ISNULL(A.[Name], '''') AS [AssignedTo], ISNULL(M.[Name], '''') AS [Manager] FROM [CRM_Notes] N LEFT JOIN [User] A ON A.[ID] = N.[AssignedToUserID] LEFT JOIN [User] M ON M.[ID] = N.[ManagerID]) AS [CRM_Notes]',
+    'CRM note mail merge')
+GO
 -- ==== End of the schema ====

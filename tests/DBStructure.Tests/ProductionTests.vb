@@ -9,18 +9,10 @@ Public Class ProductionTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>Adds a Param row of the given group with NumField1 holding iValue; returns its ID.</summary>
-    Private Shared Function SeedParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iValue As Integer) As Long
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES (@Param, @Code, @Code, @Value, 1)",
-                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Value", iValue}}))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
-    ''' <summary>The batch card statuses (NumField1 holds eBatchCardStatus) and the BATCH_CARD numbering; returns the Entered status ID and sets lForecastID.</summary>
+    ''' <summary>The BATCH_CARD numbering; returns the Entered batch card status ID (the schema holds the statuses) and sets lForecastID.</summary>
     Private Shared Function SeedBatchCardSetup(typConnection As clsConnectionVars, Optional ByRef lForecastID As Long = 0) As Long
-        Dim lEnteredID As Long = SeedParam(typConnection, "BATCH_CARD_STATUS", "ENTERED", eBatchCardStatus.Entered)
-        lForecastID = SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECAST", eBatchCardStatus.Forecast)
-        SeedParam(typConnection, "BATCH_CARD_STATUS", "FORECASTPROP", eBatchCardStatus.ForecastProposed)
+        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
+        lForecastID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'BATCH_CARD', 'Batch card', 'FML_BatchCard', 'BatchNumber', 'B', '', 4, 1)"))
         Return lEnteredID
     End Function
@@ -73,6 +65,77 @@ Public Class ProductionTests
         Dim rowStock As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [FcstMFGCommittedQty], [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)
         Assert.Equal(40D, CDec(rowStock("FcstMFGCommittedQty")))
         Assert.Equal(0D, CDec(rowStock("MFGCommittedQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PutAwayBatchesAreListedWithTheirProductAndBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', 3)"))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+        For Each sBatch As String In {"B0001", "B0002"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_PutAwayBatchBin] ([PutAwayID], [ProductID], [SerialBatch], [StockQty], [BinLocationID]) VALUES (5, @ProductID, @Batch, 40, @BinID)",
+                                                           New Hashtable From {{"@ProductID", lPaint}, {"@Batch", sBatch}, {"@BinID", lBinID}}))
+        Next
+
+        Dim dtvBatches As DataView = clsPutAwayBatchBin.GetPutAwayBatchBins(5, typConnection)
+
+        Assert.Equal(2, dtvBatches.Count)
+        Assert.Equal("PAINT", dtvBatches(0)("ProductCode").ToString)
+        Assert.Equal("A01", dtvBatches(1)("BinLocationCode").ToString)
+        Dim typBatch As cls_WMS_PutAwayBatchBin = clsPutAwayBatchBin.Populate_WMS_PutAwayBatchBin(dtvBatches, typConnection, 1)
+        Assert.Equal("B0002", typBatch.SerialBatch)
+        Assert.Equal(40.0, typBatch.StockQty)
+        Assert.Equal(0, clsPutAwayBatchBin.GetPutAwayBatchBins(6, typConnection).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub UsedQuantityFillsTheLoadSequenceInOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Two loads of 50 picked for the parts-used line 7.
+        For iSequence As Integer = 1 To 2
+            Assert.True(clsBatchCardLoadSeq.InsertFML_BatchCardLoadSeq(New cls_FML_BatchCardLoadSeq With {.BatchCardPartsUsedID = 7, .Sequence = iSequence, .SeqPickedQty = 50, .Quantity = 50}, typConnection))
+        Next
+
+        Assert.True(clsBatchCardLoadSeq.SavePartsUsedIntoSequence(New cls_FML_BatchCardPartsUsed With {.ID = 7, .UsedQty = 70}, typConnection))
+
+        ' The first load is used up, the second gives 20 and keeps 30.
+        Dim typFirst As cls_FML_BatchCardLoadSeq = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(" WHERE [BatchCardPartsUsedID] = 7 AND [Sequence] = 1", typConnection)
+        Dim typSecond As cls_FML_BatchCardLoadSeq = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(" WHERE [BatchCardPartsUsedID] = 7 AND [Sequence] = 2", typConnection)
+        Assert.Equal({50D, 0D}, {typFirst.SeqUsedQty, typFirst.Quantity})
+        Assert.Equal(YesNoType.Yes, typFirst.ThisLoadComplete)
+        Assert.Equal({20D, 30D}, {typSecond.SeqUsedQty, typSecond.Quantity})
+        Assert.Equal(YesNoType.No, typSecond.ThisLoadComplete)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BatchCardListsItsProcedureLinesByTypeAndItsCompletions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_StdComment] ([Code], [Description], [BlockText], [Active]) VALUES ('STIR', 'Stir well', 'Stir for ten minutes', 1)"))
+        Dim lCommentID As Long = typConnection.dbcConnector.Identity
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {New cls_FML_BatchCardProcLine With {.LineNumber = 1, .LineTypeID = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.Product, typConnection)), .ProductID = lResin, .Quantity = 120},
+                                  New cls_FML_BatchCardProcLine With {.LineNumber = 2, .LineTypeID = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.STDComment, typConnection)), .CommentID = lCommentID}}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WarehouseID], [ActualQty], [CompletionDate], [SerialBatch]) VALUES (@CardID, @ProductID, 3, 180, '2027-01-06T15:00:00', 'B0001')",
+                                                       New Hashtable From {{"@CardID", typCard.ID}, {"@ProductID", lPaint}}))
+
+        Dim dtvLines As DataView = clsBatchCardProcLine.GetBatchCardLines(typCard.ID, typConnection)
+        Dim dtCompletions As DataTable = clsBatchCardCompletion.GetBatchCardCompletions(typCard.ID, typConnection).Tables(0)
+
+        ' Each line shows what its type points at: the product, or the standard comment and its text.
+        dtvLines.Sort = "LineNumber"
+        Assert.Equal({"RESIN", "STIR"}, dtvLines.Cast(Of DataRowView).Select(Function(r) r("ReferenceCode").ToString).ToArray)
+        Assert.Equal("Stir for ten minutes", dtvLines(1)("DisplayBlockText").ToString)
+        Assert.Equal(1, dtCompletions.Rows.Count)
+        Assert.Equal("B0001", dtCompletions.Rows(0)("SerialBatch").ToString)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
