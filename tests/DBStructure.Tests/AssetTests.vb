@@ -55,4 +55,25 @@ Public Class AssetTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnAssetProductIsEditedKeepsItsCodeAndTakesItsAssetNumberPrefixFromItsCategory()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCategoryID As Long = TestDatabase.AddParam(typConnection, "ASSET_CATEGORY", "IT", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [TextField1] = 'IT-' WHERE [ID] = @ID", New Hashtable From {{"@ID", lCategoryID}}))
+        Assert.True(clsAMS_Product.InsertAMS_Product(New cls_AMS_Product With {.Code = "LAPTOP", .Description = "Laptop", .CategoryID = lCategoryID}, typConnection))
+        Dim typProduct As cls_AMS_Product = clsAMS_Product.GetAMS_Product(" WHERE [AMS_Product].[Code] = 'LAPTOP'", typConnection)
+        typProduct.Description = "Laptop computer"
+        typProduct.Model = "X1"
+
+        Assert.True(clsAMS_Product.UpdateAMS_Product(typProduct, typConnection))
+
+        Dim typRead As cls_AMS_Product = clsAMS_Product.GetAMS_Product(typProduct.ID, typConnection)
+        Assert.Equal("Laptop computer", typRead.Description)
+        Assert.Equal("X1", typRead.Model)
+        Assert.True(clsAMS_Product.IsExist_AMS_Product("LAPTOP", typConnection))
+        Assert.False(clsAMS_Product.IsExist_AMS_Product("LAPTOP", typConnection, typProduct.ID))
+        Assert.Equal("IT-", clsAMS_Product.GetAssetNoPrefix(typProduct.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -1,4 +1,4 @@
-''' <summary>Stock jobs on the stand-in database: regrades and re-order runs.</summary>
+''' <summary>Stock jobs on the stand-in database: regrades, re-order runs, revaluations, storage charges and a stock order's charges.</summary>
 Public Class StockTests
 
     ''' <summary>A warehouse with bin A-01 holding 10 of an ungraded product counted in each. Returns {warehouse, bin, product, batch bin}.</summary>
@@ -185,6 +185,25 @@ Public Class StockTests
         Dim dvDays As DataView = clsStorageChargeDetail.GenerateStorageChargeDetail_PerDay(0, lIDs(0), New Date(2024, 3, 1), New Date(2024, 3, 4), True, typConnection)
 
         Assert.Equal({0, 0, 1, 1}, dvDays.Cast(Of DataRowView).Select(Function(r) CInt(r("ChargeFlag"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrderKeepsItsExtraChargesAndItsImportExceptionsUntilCleared()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today, .StockOrderLines = {}}
+        typOrder.StockOrderExtraCharges = {New cls_StockOrderExtraCharges With {.ChargeID = 4, .ChargeQuantity = 2, .ChargeRate = 15, .ChargeTotal = 30, .Comment = "Unloading"}}
+        typOrder.StockOrderImportExceptions.Add(New cls_StockOrderImportException With {.RawDataLine = "APPLE,x", .ErrorMessage = "Bad quantity", .FileName = "in.csv", .LogWhen = Today})
+
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+
+        Dim rowCharge As DataRow = clsStockOrderExtraCharges.GetStockOrderExtraCharges(typOrder.ID, typConnection).Tables(0).Rows.Cast(Of DataRow)().Single()
+        Assert.Equal("Unloading", rowCharge("Comment").ToString())
+        Assert.Equal(30D, CDec(rowCharge("ChargeTotal")))
+        Assert.True(clsStockOrderImportException.IsExistExceptions(typOrder.ID, typConnection))
+        Assert.Equal("Bad quantity", clsStockOrderImportException.GetStockOrderImportException(" WHERE [StockOrderID] = " & typOrder.ID, typConnection).ErrorMessage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
