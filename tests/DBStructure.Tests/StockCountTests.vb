@@ -375,4 +375,16 @@ Public Class StockCountTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub WorkInProgressAStocktakeAltersIsRecordedAgainstIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.False(clsStocktakeWIPAffected.RecordsExistForStocktake(3, typConnection))
+
+        Assert.True(clsStocktakeWIPAffected.InsertStocktakeWIPAffected(New cls_StocktakeWIPAffected With {.StocktakeID = 3, .StocktakeLineID = 8, .BatchCardID = 21, .AlterQty = -2.5}, typConnection))
+
+        Assert.True(clsStocktakeWIPAffected.RecordsExistForStocktake(3, typConnection))
+        Assert.Equal(-2.5, clsStocktakeWIPAffected.GetStocktakeWIPAffected(" WHERE [StocktakeID] = 3", typConnection).AlterQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -207,4 +207,17 @@ Public Class StockTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStorageChargeIsLinkedToEachServiceChargeItCovers()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstLinks As New List(Of cls_WMS_StorageCharge_ServiceCharge) From {
+            New cls_WMS_StorageCharge_ServiceCharge With {.ServiceChargeID = 11}, New cls_WMS_StorageCharge_ServiceCharge With {.ServiceChargeID = 12}}
+
+        Assert.True(clsWMS_StorageCharge_ServiceCharge.SaveStorageCharge_ServiceCharge(5, lstLinks, typConnection))
+
+        Assert.Equal(5L, clsWMS_StorageCharge_ServiceCharge.GetWMS_StorageCharge_ServiceCharge(" WHERE [ServiceChargeID] = 12", typConnection).StorageChargeID)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_StorageCharge_ServiceCharge] WHERE [StorageChargeID] = 5").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
