@@ -148,7 +148,7 @@ Public Class WarehouseTests
     End Sub
 
     ''' <summary>A warehouse with bins A-01 and B-01, a product counted in each (ProdAltUOM row with ConversionQty 1) and 10 of it in A-01. Returns {warehouse, bin A, bin B, product, unit row}.</summary>
-    Private Shared Function SeedTenInBinA(typConnection As clsConnectionVars) As Long()
+    Friend Shared Function SeedTenInBinA(typConnection As clsConnectionVars) As Long()
         Dim lIDs(4) As Long
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH4', 'Fourth warehouse')"))
@@ -244,7 +244,7 @@ Public Class WarehouseTests
     End Sub
 
     ''' <summary>A package of the 10 in bin A with package number PAL0001, saved for receipt 12.</summary>
-    Private Shared Function SavePackageOfTheTenInBinA(typConnection As clsConnectionVars, lIDs() As Long) As cls_WMS_Package
+    Friend Shared Function SavePackageOfTheTenInBinA(typConnection As clsConnectionVars, lIDs() As Long) As cls_WMS_Package
         Dim typNumber As New cls_WMS_PackageNumber With {.PackageNumber = "PAL0001", .BarCode = "00093000000001", .StatusID = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection))}
         Assert.True(clsPackageNumber.InsertWMS_PackageNumber(typNumber, typConnection))
         Dim typPackage As New cls_WMS_Package With {.PalletNo = "PAL0001", .Barcode = "00093000000001", .PackageNumberID = typNumber.ID, .WarehouseID = lIDs(0),
