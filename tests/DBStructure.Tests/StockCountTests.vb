@@ -387,4 +387,27 @@ Public Class StockCountTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub EnteringAStocktakesCountsSavesThemAndReleasesItsStock()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedTenToCount(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
+        Dim typStocktake As New cls_Stocktake With {.Description = "Full count", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .IsFullWarehouseStocktake = DBConnector.YesNoType.Yes, .DateCreated = Now}
+        Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
+        Assert.True(clsStocktake.WarehousePrincipal_InStockTake(lIDs(0), 0, typConnection))
+        Dim typLine As cls_StocktakeLine = clsStocktakeLine.GetStocktakeLine(" WHERE [StocktakeID] = " & typStocktake.ID, typConnection)
+        typLine.CountQty = 9
+        Dim typEntry As cls_Stocktake = clsStocktake.GetStocktake(typStocktake.ID, False, typConnection)
+        typEntry.StocktakeStatusID = dicStatus(eStocktakeStatus.EntryCompleted)
+        typEntry.Notes = "Counted by two"
+
+        Assert.True(clsStocktake.SaveStocktakeEntry(typEntry, {typLine}, typConnection))
+
+        Assert.Equal(9D, ReadValue(typConnection, "SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = @ID", typLine.ID))
+        Assert.Equal("Counted by two", clsStocktake.GetStocktake(typStocktake.ID, False, typConnection).Notes)
+        Assert.Equal(0D, ReadValue(typConnection, "SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = @ID", lIDs(3)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
