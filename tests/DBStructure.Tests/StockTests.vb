@@ -220,4 +220,22 @@ Public Class StockTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductWarehousesMinimumMaximumAndActiveFlagAreUpdatedFromTheList()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        Dim typProdWH As cls_WMS_ProdWH = clsProductWarehouse.GetWMS_ProdWH(typConnection, " WHERE [WMS_ProdWH].[ProductID] = " & lIDs(2), True)
+        typProdWH.MinStockLevel = 4
+        typProdWH.MaxStockLevel = 40
+        typProdWH.Active = 0
+
+        Assert.True(clsProductWarehouse.UpdateMinMaxList(New List(Of cls_WMS_ProdWH) From {typProdWH}, typConnection))
+
+        Dim typRead As cls_WMS_ProdWH = clsProductWarehouse.GetWMS_ProdWH(typConnection, typProdWH.ID, True)
+        Assert.Equal(4D, CDec(typRead.MinStockLevel))
+        Assert.Equal(40D, CDec(typRead.MaxStockLevel))
+        Assert.False(clsProductWarehouse.IsActiveProductWarehouse(lIDs(0), 0, lIDs(2), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
