@@ -8112,7 +8112,7 @@ CREATE TABLE [WMS_ConsolChargeSummary] (
 GO
 -- (issue 14 writes here)
 -- Product functions other areas call: a product's cost on a date (its latest ProductCost row on or
--- before the date), a quantity in a product unit (UNIT_OF_MEASURE row) converted to stock on hand
+-- before the date), a quantity in a product unit (UNIT_OF_MEASURE row; a unit with no ProdAltUOM row, as the stock unit, counts one for one) converted to stock on hand
 -- units, and a product's shelf life in days (ShelfLifeInterval of the INTERVAL row ShelfLifeIntervalID,
 -- whose NumField1 is 1 day, 2 week, 3 month, 4 year).
 CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
@@ -8128,9 +8128,9 @@ CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Qty DECIMA
 RETURNS DECIMAL(18,6)
 AS
 BEGIN
-    RETURN @Qty * (SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
-                   WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
-                   ORDER BY [ID])
+    RETURN @Qty * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
+                          WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
+                          ORDER BY [ID]), 1)
 END
 GO
 CREATE FUNCTION dbo.GetProductShelfLifeDays (@ProductID INT)
@@ -10634,29 +10634,8 @@ BEGIN
            ISNULL((SELECT TOP 1 [Depths] FROM [Joined] ORDER BY [N] DESC), '') AS [Depths]
 END
 GO
--- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
--- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
-CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
-RETURNS DECIMAL(18,6)
-AS
-BEGIN
-    RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
-                   WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
-                   ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
-END
-GO
 -- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
 -- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
--- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
-CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
-RETURNS DECIMAL(18,6)
-AS
-BEGIN
-    RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
-                               WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
-                               ORDER BY [Active] DESC, [ID]), 1)
-END
-GO
 -- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
 -- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
 -- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
@@ -10804,79 +10783,6 @@ END
 GO
 -- Products (shared with warehouse): a product's shelf life in days, its ShelfLifeInterval counted in the INTERVAL row's unit
 -- (NumField1 an EnumIntervalType: day 1, week 7, month 30, year 365 days); 0 when it has none.
-CREATE FUNCTION [dbo].[GetProductShelfLifeDays] (@ProductID INT)
-RETURNS INT
-AS
-BEGIN
-    DECLARE @Days INT
-    SELECT @Days = Product.ShelfLifeInterval * CASE P_Interval.NumField1 WHEN 1 THEN 1 WHEN 2 THEN 7 WHEN 3 THEN 30 WHEN 4 THEN 365 ELSE 0 END
-    FROM Product
-    LEFT JOIN Param AS P_Interval ON P_Interval.ID = Product.ShelfLifeIntervalID
-    WHERE Product.ID = @ProductID
-    RETURN ISNULL(@Days, 0)
-END
-GO
--- Pick bins (shared with warehouse): the stock of a product in a warehouse that a pick on @PickDate may take, one row a bin
--- batch (ID the WMS_ProdWHBatchBin row): its loose stock with PackageID 0, and each undespatched package in the bin with its
--- own PackageID and quantity; rows with no stock are left out. @PrincipalID -1 takes every principal's stock, @SerialBatchID 0
--- every batch. BarredFlag and AccessRating come from the bin's access rating (BIN_ACCESS: FlagField1, NumField1); PickRating
--- puts pick faces first, then stock that covers @Quantity alone. ShelfLifeRemainingPerc is the use-by date's share of the
--- product's shelf life left on @PickDate, worked out when asked (@CalcShelfLifePerc 1) or when @MinShelfLifePerc keeps
--- out stock below it (stock with no use-by date or no shelf life stays).
-CREATE FUNCTION [dbo].[GetPickBins] (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @Quantity DECIMAL(18,6),
-    @SerialBatchID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
-RETURNS TABLE
-AS
-RETURN (
-    SELECT Stock.ID, Stock.ProductID, Stock.PrincipalID, Stock.WarehouseID, Stock.BinLocationID, Stock.PackageID, Stock.PalletNo,
-        Stock.Serial_Batch, Stock.GradeID, Stock.SOHQty, Stock.ReservedQty, Stock.UseByDate, Stock.MfgDate, Stock.LastReceiptDate,
-        Stock.ProdWHBatchID, Stock.BarredFlag, Stock.AccessRating,
-        Stock.PickfaceFlag * 2 + CASE WHEN Stock.SOHQty - Stock.ReservedQty >= @Quantity THEN 1 ELSE 0 END AS PickRating,
-        Stock.ProductShelfLifeInDays,
-        CASE WHEN (@CalcShelfLifePerc = 1 OR @MinShelfLifePerc > 0) AND Stock.UseByDate IS NOT NULL AND Stock.ProductShelfLifeInDays > 0
-             THEN CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) ELSE 0 END AS ShelfLifeRemainingPerc
-    FROM (
-        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
-            0 AS PackageID, '' AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
-            BatchBin.SOHQty - ISNULL((SELECT SUM(WMS_PackageLine.Quantity) FROM WMS_PackageLine
-                INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID
-                WHERE WMS_Package.IsDespatched = 0 AND WMS_Package.WarehouseID = BatchBin.WarehouseID
-                AND WMS_Package.BinLocationID = BatchBin.BinLocationID AND WMS_PackageLine.ProductID = BatchBin.ProductID
-                AND ISNULL(WMS_PackageLine.SerialBatch, '') = BatchBin.Serial_Batch AND WMS_PackageLine.GradeID = BatchBin.GradeID), 0) AS SOHQty,
-            BatchBin.ReservedQty, BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
-            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
-                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
-                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
-            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
-            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
-        FROM WMS_ProdWHBatchBin AS BatchBin
-        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
-        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
-        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
-        UNION ALL
-        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
-            WMS_Package.ID AS PackageID, ISNULL(WMS_Package.PalletNo, '') AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
-            WMS_PackageLine.Quantity AS SOHQty, CASE WHEN WMS_Package.IsReserved = 1 THEN WMS_PackageLine.Quantity ELSE 0 END AS ReservedQty,
-            BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
-            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
-                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
-                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
-            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
-            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
-        FROM WMS_PackageLine
-        INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID AND WMS_Package.IsDespatched = 0
-        INNER JOIN WMS_ProdWHBatchBin AS BatchBin ON BatchBin.WarehouseID = WMS_Package.WarehouseID AND BatchBin.BinLocationID = WMS_Package.BinLocationID
-            AND BatchBin.ProductID = WMS_PackageLine.ProductID AND BatchBin.Serial_Batch = ISNULL(WMS_PackageLine.SerialBatch, '') AND BatchBin.GradeID = WMS_PackageLine.GradeID
-        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
-        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
-        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
-    ) AS Stock
-    WHERE Stock.SOHQty <> 0
-    AND (@SerialBatchID = 0 OR Stock.ProdWHBatchID = @SerialBatchID)
-    AND (@MinShelfLifePerc = 0 OR Stock.UseByDate IS NULL OR Stock.ProductShelfLifeInDays = 0
-         OR CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) >= @MinShelfLifePerc)
-)
-GO
 -- Sales orders: prices each line of an order again from its quantity (shipped with @UseShippedQty 1, else ordered), unit price,
 -- discount and tax rate, as clsSalesOrder.CalculateOrderLine does, and sums the lines and extra charges into the order's totals.
 CREATE PROCEDURE [dbo].[PDA_UpdateSalesOrderPriceDetails] @SalesOrderID INT, @UseShippedQty INT = 1
