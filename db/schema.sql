@@ -12280,4 +12280,45 @@ BEGIN
     EXEC [dbo].[UpdateEmailLogHeaderStatus] @EmailLogHeaderID
 END
 GO
+-- Client preferences' saved defaults (frmClientPrefValuesListing runs it as it opens): a default taken from a
+-- parameter list (the CLIENT_PREFERENCES_FIELDS row's TextField1, no reference table in NumField2) gets that
+-- parameter's code and description again; one whose parameter is gone keeps its ID with no code, which the
+-- listing's "invalid entries only" shows.
+CREATE PROCEDURE [dbo].[PopulateClientPrefDefaultDesc]
+AS
+BEGIN
+    UPDATE [ClientPreferences]
+    SET [DefaultCode] = (SELECT [D].[Code] FROM [Param] [D] INNER JOIN [Param] [F] ON [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName]
+                         WHERE [D].[ID] = [ClientPreferences].[DefaultID] AND [D].[Param] = [F].[TextField1]),
+        [DefaultDesc] = (SELECT [D].[Description] FROM [Param] [D] INNER JOIN [Param] [F] ON [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName]
+                         WHERE [D].[ID] = [ClientPreferences].[DefaultID] AND [D].[Param] = [F].[TextField1])
+    WHERE [DefaultID] > 0
+      AND EXISTS (SELECT 1 FROM [Param] [F] WHERE [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName] AND ISNULL([F].[NumField2], 0) = 0)
+END
+GO
+-- The listings of client preferences: each field's saved default (frmClientPrefValuesListing, which narrows
+-- it by DefaultID and DefaultCode), and the preference groups (frmClientPreferencesListing, whose Edit opens
+-- the group from its first column, ID, and its Description).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('frmClientPrefValuesListing',
+    'SELECT CP.[ID], ISNULL(GRP.[Description], '''') AS [GroupName], CP.[FieldName], ISNULL(P.[Description], '''') AS [Description], ISNULL(P.[TextField1], '''') AS [ParamName], CP.[DefaultID], CP.[DefaultCode], CP.[DefaultDesc], CP.[Hide], CP.[Mandatory], CP.[LastUpdated] FROM [ClientPreferences] CP LEFT JOIN [Param] P ON P.[Param] = ''CLIENT_PREFERENCES_FIELDS'' AND P.[Code] = CP.[FieldName] LEFT JOIN [Param] GRP ON GRP.[Param] = ''CLIENT_PREFERENCES_GROUPNAME'' AND GRP.[ID] = CP.[GroupNameID]',
+    '[GroupName], [Description]', 'Client preference values')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault]) VALUES
+    ('frmClientPrefValuesListing', 'ID', 'ID', 0, 0, 0),
+    ('frmClientPrefValuesListing', 'GroupName', 'Group', 1, 120, 0),
+    ('frmClientPrefValuesListing', 'Description', 'Preference', 2, 200, 1),
+    ('frmClientPrefValuesListing', 'DefaultID', 'Default ID', 3, 70, 0),
+    ('frmClientPrefValuesListing', 'DefaultCode', 'Default Code', 4, 100, 0),
+    ('frmClientPrefValuesListing', 'DefaultDesc', 'Default Description', 5, 200, 0)
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('frmClientPreferencesListing',
+    'SELECT GRP.[ID], GRP.[Code], GRP.[Description], (SELECT COUNT(*) FROM [Param] P WHERE P.[Param] = ''CLIENT_PREFERENCES_FIELDS'' AND P.[NumField1] = GRP.[ID] AND P.[Active] = 1) AS [Fields] FROM [Param] GRP WHERE GRP.[Param] = ''CLIENT_PREFERENCES_GROUPNAME''',
+    '[Description]', 'Client preferences')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault]) VALUES
+    ('frmClientPreferencesListing', 'ID', 'ID', 0, 0, 0),
+    ('frmClientPreferencesListing', 'Code', 'Code', 1, 120, 1),
+    ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
+    ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
+GO
 -- ==== End of the schema ====

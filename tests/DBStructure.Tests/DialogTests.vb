@@ -58,8 +58,69 @@ Public Class DialogTests
         Dim drwSaved As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [DefaultID], [DefaultCode] FROM [ClientPreferences] WHERE [FieldName] = 'DEFAULT_STATE'").Tables(0).Rows(0)
         Assert.Equal(lVicID, CLng(drwSaved("DefaultID")))
         Assert.Equal("VIC", drwSaved("DefaultCode").ToString)
-        ' The handler kept only the save's confirmation.
+        ' The dialog's own "saved" confirmation is no error: the history holds that message alone.
         Assert.Matches("^\S+ \S+ stdSaved$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ClientPrefValuesListingRefreshesTheDefaultsAndShowsTheInvalidOnes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "DELIVERY", 0)
+        Dim lNswID As Long = TestDatabase.AddParam(typConnection, "STATE", "NSW", 0)
+        For Each sField In {"DEFAULT_STATE", "RETURN_STATE"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', @Field, @Field, @Group, 'STATE', 1)", New Hashtable From {{"@Field", sField}, {"@Group", lGroupID}}))
+        Next
+        ' One default saved before its code was kept, one whose state has since gone.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@Group, 'DEFAULT_STATE', @Nsw)", New Hashtable From {{"@Group", lGroupID}, {"@Nsw", lNswID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID], [DefaultCode]) VALUES (@Group, 'RETURN_STATE', @Gone, 'QLD')", New Hashtable From {{"@Group", lGroupID}, {"@Gone", lNswID + 100}}))
+
+        Using frmValues As New frmClientPrefValuesListing(typConnection) With {.Mode = ICS_Enums.enumFormOpeningMode.Main}
+            frmValues.Show()
+            Dim dtvShown As DataView = CType(frmValues.dgListing.DataSource, DataView)
+            Assert.Equal({"NSW", ""}, dtvShown.Cast(Of DataRowView).Select(Function(r) r("DefaultCode").ToString).ToArray())
+
+            CType(frmValues.Controls.Find("chkInvalidOnly", True).Single(), CheckBox).Checked = True
+            frmValues.ListData()
+            dtvShown = CType(frmValues.dgListing.DataSource, DataView)
+            Assert.Equal("RETURN_STATE", dtvShown.Cast(Of DataRowView).Single()("FieldName").ToString)
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The calling program's main window, as far as the listing's Edit asks it for a menu's screen.</summary>
+    Public Class MenuHost
+        Public ReadOnly Opened As New List(Of Form)
+        Public Connection As clsConnectionVars
+        Public Function GetMenuForm(ByVal sMenuKey As String, ByVal bModal As Boolean) As Form
+            Dim frmScreen As New frmClientPreferences(Connection) With {.Mode = ICS_Enums.enumFormOpeningMode.FormMode_EDIT}
+            Opened.Add(frmScreen)
+            Return frmScreen
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ClientPreferencesListingShowsTheGroupsAndEditsOne()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "DELIVERY", 0)
+        Dim objHost As New MenuHost With {.Connection = typConnection}
+        typConnection.chlHandler.ApplicationObject = objHost
+
+        Using frmGroups As New frmClientPreferencesListing(typConnection) With {.Mode = ICS_Enums.enumFormOpeningMode.NormalMode}
+            frmGroups.Show()
+            Assert.StartsWith("DB Server ", frmGroups.Controls.Find("lblSQLIsolationInUse", True).Single().Text)
+            Dim dtvShown As DataView = CType(frmGroups.dgListing.DataSource, DataView)
+            ' The seeded Address group, then Delivery, by description.
+            Assert.Equal({"ADDRESS", "DELIVERY"}, dtvShown.Cast(Of DataRowView).Select(Function(r) r("Code").ToString).ToArray())
+
+            frmGroups.dgListing.CurrentRowIndex = 1
+            CType(frmGroups.dgListing.ContextMenuStrip.Items("mnuClientPreferences_Edit"), ToolStripMenuItem).PerformClick()
+            Using frmPreferences As frmClientPreferences = CType(objHost.Opened.Single(), frmClientPreferences)
+                Assert.Equal(lGroupID, frmPreferences.GroupNameID)
+                Assert.Equal("DELIVERY", frmPreferences.GroupName)
+                Assert.True(frmPreferences.Visible)
+            End Using
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
