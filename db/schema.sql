@@ -12321,4 +12321,20 @@ INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWid
     ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
     ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
 GO
+-- Where an import template's column goes straight into a pricing table (clsImport: a template field's NumField9,
+-- and NumField8 for quantity break pricing codes, name one of these by ID; CreateTemplateFromPricingCode finds
+-- them by Code): TextField1 the table, TextField2 the field, NumField1 the enumDataType (1 text, 2 date, 3 number).
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [NumField1]) VALUES
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.EffectiveDate', 'Effective date', 'PricingEffectiveDate', 'EffectiveDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.EndDate', 'End date', 'PricingEffectiveDate', 'EndDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.ReviewDate', 'Review date', 'PricingEffectiveDate', 'ReviewDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MaximumQtyType', 'Maximum quantity type', 'PricingEffectiveDate', 'MaximumQtyTypeEnum', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MaximumQty', 'Maximum quantity', 'PricingEffectiveDate', 'MaximumQty', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MinimumValue', 'Minimum value', 'PricingEffectiveDate', 'MinimumValue', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.FixedValue', 'Fixed value', 'PricingEffectiveDate', 'FixedValue', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.QtyFrom', 'Quantity from', 'PricingQuantityBreak', 'QtyFrom', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.QtyTo', 'Quantity to', 'PricingQuantityBreak', 'QtyTo', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.ValuePerUnit', 'Value per unit', 'PricingQuantityBreak', 'ValuePerUnit', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.FixedValue', 'Fixed value (quantity break)', 'PricingQuantityBreak', 'FixedValue', 3)
+GO
 -- ==== End of the schema ====

@@ -417,7 +417,9 @@ Partial Public Class clsImport
     ''' IMPORT_GENERAL_DESTINATION_TYPE row of the destination.
     ''' IMPORT_TEMPLATE_FIELDS, one map each in ID order: TextField1 = the file's column name,
     ''' Description, FlagField2 = always required, NumField3 = the IMPORT_TEMPLATE_COLUMN_TYPE row,
-    ''' whose NumField1 is its enumImportTemplateColumnType.
+    ''' whose NumField1 is its enumImportTemplateColumnType; NumField9 = the IMPORT_INTO_DIRECT_VALUES
+    ''' row (TextField1 table, TextField2 field, NumField1 enumDataType) the value goes straight into
+    ''' (ValueDirectlyTo), NumField8 = the one for quantity break pricing codes.
     ''' IMPORT_TEMPLATE_ORDER: TextField1 = the code of the field it orders (a copy's field code
     ''' may carry a number suffix), NumField10 = its position, NumField2 = the DATA_TYPE row of its
     ''' type.
@@ -479,6 +481,13 @@ Partial Public Class clsImport
                     typMap.ColumnType.Code = prmColumnType.Code
                     typMap.ColumnType.Description = prmColumnType.Description
                     If prmColumnType.ID > 0 Then typMap.ColumnType.Type = CType(CInt(prmColumnType.NumField1), enumImportTemplateColumnType)
+                End If
+                If prmField.NumField8 > 0 OrElse prmField.NumField9 > 0 Then
+                    Dim prmDirect As cls_Param = clsParamVar.GetClass(_typConnection, "IMPORT_INTO_DIRECT_VALUES", CLng(prmField.NumField9))
+                    Dim prmQtyBk As cls_Param = clsParamVar.GetClass(_typConnection, "IMPORT_INTO_DIRECT_VALUES", CLng(prmField.NumField8))
+                    typMap.ValueDirectlyTo = New TemplateMap.ValueDirect With {
+                        .TableName = prmDirect.TextField1, .FieldName = prmDirect.TextField2, .FieldType = CType(CInt(prmDirect.NumField1), enumDataType),
+                        .QtyBkTableName = prmQtyBk.TextField1, .QtyBkFieldName = prmQtyBk.TextField2, .QtyBkFieldType = CType(CInt(prmQtyBk.NumField1), enumDataType)}
                 End If
 
                 _TemplateMaps.Add(typMap)

@@ -1,0 +1,42 @@
+''' <summary>
+''' Imports on the stand-in database: templates made from a pricing code, import mappings and data-map layouts.
+''' </summary>
+Public Class ImportTests
+
+    <Fact>
+    Public Sub TemplateFromAQuantityBreakPricingCodeSendsItsColumnsStraightIntoThePricingTablesAndTakesAFile()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('PRICING_CODE', 'PALLET', 'Pallet storage', 1)"))
+        Dim lPricingCodeID As Long = typConnection.dbcConnector.Identity
+        Dim lTemplateID As Long
+        ' The signed-in user, as the calling program sets it.
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, 1)
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.Pricing, typConnection)
+            Assert.True(objImport.CreateTemplateFromPricingCode(lPricingCodeID, lTemplateID))
+        End Using
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "ImportTests-" & Guid.NewGuid().ToString("N") & ".csv")
+        Dim sCols = String.Join(",", typConnection.dbcConnector.GetDataSet("SELECT [TextField1] FROM [Param] WHERE [Param] = 'IMPORT_TEMPLATE_FIELDS' ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
+        File.WriteAllText(sFile, sCols & vbCrLf & "01/07/2026,,,,,,1,10,2.5,5" & vbCrLf)
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.Pricing, typConnection)
+            objImport.TemplateID = lTemplateID
+            Assert.True(objImport.LoadInputFile(sFile))
+            Dim grdImported As New ICSGrid.XtraDBGrid
+            objImport.DisplayInGrid(grdImported)
+            Assert.True(objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView)))
+            Assert.Equal(1L, objImport.ImportValidRows)
+            Assert.True(objImport.CanSave)
+        End Using
+        File.Delete(sFile)
+
+        ' Each field: where its value goes for a plain pricing code (NumField9) and for a quantity break one (NumField8).
+        Dim dtbFields As DataTable = typConnection.dbcConnector.GetDataSet("SELECT F.[TextField1] AS [Column], D.[TextField1] + '.' + D.[TextField2] AS [Direct], Q.[TextField1] + '.' + Q.[TextField2] AS [QtyBk] FROM [Param] F LEFT JOIN [Param] D ON D.[ID] = F.[NumField9] LEFT JOIN [Param] Q ON Q.[ID] = F.[NumField8] WHERE F.[Param] = 'IMPORT_TEMPLATE_FIELDS' AND F.[NumField1] = @Template ORDER BY F.[ID]", New Hashtable From {{"@Template", lTemplateID}}).Tables(0)
+        Dim dicFields = dtbFields.Rows.Cast(Of DataRow).ToDictionary(Function(r) r("Column").ToString, Function(r) r("Direct").ToString & "|" & r("QtyBk").ToString)
+        Assert.Equal("PricingEffectiveDate.EffectiveDate|PricingEffectiveDate.EffectiveDate", dicFields("Effective date"))
+        Assert.Equal("PricingEffectiveDate.MaximumQtyTypeEnum|PricingEffectiveDate.MaximumQtyTypeEnum", dicFields("Max Qty Type"))
+        Assert.Equal("|PricingQuantityBreak.QtyFrom", dicFields("QTY FROM"))
+        Assert.Equal("PricingEffectiveDate.FixedValue|PricingQuantityBreak.FixedValue", dicFields("Fixed Value"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
