@@ -12337,4 +12337,42 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2],
     ('IMPORT_INTO_DIRECT_VALUES', 'QB.ValuePerUnit', 'Value per unit', 'PricingQuantityBreak', 'ValuePerUnit', 3),
     ('IMPORT_INTO_DIRECT_VALUES', 'QB.FixedValue', 'Fixed value (quantity break)', 'PricingQuantityBreak', 'FixedValue', 3)
 GO
+-- More mail-merge statements, one for each kind of document the e-mail builders merge (clsEmailTemplate.GetEmailTemplate):
+-- a support note (new, overdue and closed share it) with its customer and the user it is allocated to; a data
+-- wizard report and form; the task schedule that sends customer order import exceptions; and a rejected customer
+-- order's e-mail line (RefID the customer, NumField1 the product, TextField1 to 3 the order reference, customer
+-- reference and file), which the run filters on EmailLogLines.ID.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_SUPPORT_NOTES',
+    'SELECT * FROM (SELECT SN.[ID], SN.[TxnNo], SN.[TxnDate], SN.[Contact], SN.[ReportedBy], SN.[CustReference], SN.[NoteDescription], SN.[Detail], SN.[FixDetail], SN.[EstCompDate], SN.[CompletedDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ISNULL(U.[Name], '''') AS [AllocatedTo] FROM [Support_Notes] SN LEFT JOIN [Debtor] D ON D.[ID] = SN.[DebtorID] LEFT JOIN [User] U ON U.[ID] = SN.[AllocatedToID]) AS [Support_Notes]',
+    'Support note mail merge'),
+    ('MAILMERGE_DATAWIZARD_REPORT',
+    'SELECT * FROM (SELECT R.[ID], R.[Name], R.[Description], R.[ExportFileName], R.[ExportFilePath], R.[LastUpdated] FROM [DWZ_Report] R) AS [DWZ_Report]',
+    'Data wizard report mail merge'),
+    ('MAILMERGE_DATAWIZARD_FORM',
+    'SELECT * FROM (SELECT F.[ID], F.[Code], F.[Name], F.[Description], F.[DateUpdated] FROM [DWZ_Form] F) AS [DWZ_Form]',
+    'Data wizard form mail merge'),
+    ('MAILMERGE_CO_IMPORT_EXCEPTIONS',
+    'SELECT * FROM (SELECT T.[ID], T.[ScheduleName], T.[Description], T.[LastUpdated] FROM [TaskSchedule] T) AS [TaskSchedule]',
+    'Customer order import exceptions mail merge'),
+    ('MAILMERGE_REJECTED_CUSTOMER_ORDER',
+    'SELECT EmailLogLines.[ID], EmailLogLines.[TextField1] AS [OrderReference], EmailLogLines.[TextField2] AS [CustomerReference], EmailLogLines.[TextField3] AS [FileName], ISNULL(Debtor.[DebtorNo], '''') AS [DebtorCode], ISNULL(Debtor.[DebtorName], '''') AS [DebtorName], ISNULL(Product.[Code], '''') AS [ProductCode], ISNULL(Product.[LongDescription], '''') AS [ProductDesc] FROM [EmailLogLines] LEFT JOIN [Debtor] ON Debtor.[ID] = EmailLogLines.[RefID] LEFT JOIN [Product] ON Product.[ID] = EmailLogLines.[NumField1]',
+    'Rejected customer order mail merge')
+GO
+-- The finance, purchasing and transport documents' mail merges: an invoice or credit note (the run fills the
+-- customer's %DebtorID%, default phone and fax, and the company fields, and filters on [fms_invoiceheader].[ID]),
+-- a customer's statement (filtered on [Debtor].[ID]), a purchase order, and a consignment (%ConsignmentID% filled,
+-- filtered on [TMS_Consignment].[ID]).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_INVOICE',
+    'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[SubTotal], [fms_invoiceheader].[TotalTax], [fms_invoiceheader].[TotalAmount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%Get_Default_Telephone_Nbr%'' AS [DebtorTelephone], ''%Get_Default_Fax_Nbr%'' AS [DebtorFax], ''%CompanyName%'' AS [CompanyName], ''%SystemAuthorName%'' AS [AuthorName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
+    'Invoice mail merge'),
+    ('MAILMERGE_DEBTOR_STATEMENT',
+    'SELECT [Debtor].[ID], [Debtor].[DebtorNo], [Debtor].[DebtorName], [Debtor].[CurrentBalance], ''%Get_Default_Telephone_Nbr%'' AS [DebtorTelephone], ''%CompanyName%'' AS [CompanyName], ''%SystemAuthorName%'' AS [AuthorName] FROM [Debtor]',
+    'Customer statement mail merge'),
+    ('MAILMERGE_PURCHASE_ORDER',
+    'SELECT * FROM (SELECT PO.[ID], PO.[OrderNo], PO.[OrderDate], PO.[DateWanted], PO.[Reference], PO.[SupplierName], PO.[SupplierContact], PO.[ReceiverName], PO.[TotalAmount], ISNULL(U.[Name], '''') AS [EnteredBy] FROM [PurchaseOrder] PO LEFT JOIN [User] U ON U.[ID] = PO.[EnteredByID]) AS [PurchaseOrder]',
+    'Purchase order mail merge'),
+    ('MAILMERGE_CONSIGNMENT',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[Consignment_Date], C.[CustomerReference], C.[SenderName], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
+    'Consignment mail merge')
+GO
 -- ==== End of the schema ====

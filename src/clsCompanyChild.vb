@@ -199,6 +199,7 @@ Public Class clsCompanyChild
                 'Insert
                 sSQL = GetSQL_Insert_CompanyChild(typCompanyChild, typConnection)
                 bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
+                If bOK Then typCompanyChild.ID = typConnection.dbcConnector.Identity
             End If
 
             'If we are OK, then update existing Parent entry

@@ -89,4 +89,33 @@ Public Class CompanyTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ChildCompanyIsRegisteredInItsOwnDatabaseAndItsLocationMarked()
+        ' The parent's connection names its port, which the child's database keeps.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect(TestDatabase.CreateDatabase(), "1433")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Location] ([Code], [Description]) VALUES ('BNE', 'Brisbane')"))
+        Dim lLocationID As Long = typConnection.dbcConnector.Identity
+        ' The child company's own database, on this machine.
+        Dim sChildDatabase As String = TestDatabase.CreateDatabase()
+        Dim sPassword As String = "secret"
+        Dim objCrypto As New CommonLibrary.Encryption("CommonLibrary.Encryption")
+        objCrypto.Encrypt(sPassword)
+        Dim typChild As New cls_CompanyChild With {.CompanyCode = "BNE", .IPAddress = "localhost", .DatabaseName = sChildDatabase, .UserName = "sa",
+                                                  .Password = sPassword, .GLLocationID = lLocationID, .EmailAddress = "bne@acme.test"}
+
+        Assert.True(clsCompanyChild.InsertCompanyChild(typChild, typConnection))
+
+        Dim typRead As cls_CompanyChild = clsCompanyChild.GetCompanyChild(typChild.ID, typConnection)
+        Assert.Equal("BNE", typRead.CompanyCode)
+        Assert.True(clsCompanyChild.HasChildren(typConnection))
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [IsChildLocation] FROM [FMS_GL_Location] WHERE [ID] = @ID", New Hashtable From {{"@ID", lLocationID}}).Tables(0).Rows(0)(0)))
+        ' The child's database names this company as its parent.
+        Dim typChildConnection As clsConnectionVars = TestDatabase.Connect(sChildDatabase)
+        Dim typParent As cls_CompanyParent = clsCompanyParent.GetCompanyParent(typChildConnection)
+        Assert.Equal("BNE", typParent.CompanyCode)
+        Assert.Equal(CType(typConnection.dbcConnector, DBConnector.SQLServer).DatabaseName, typParent.DatabaseName)
+        Assert.Equal(1433, typParent.PortNumber)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory() & typChildConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

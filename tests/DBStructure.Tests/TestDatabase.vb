@@ -70,12 +70,12 @@ Public Module TestDatabase
     End Function
 
     ''' <summary>
-    ''' Opens a fresh database (or the one given) and joins the connector, handler, multilingual
+    ''' Opens a fresh database (or the one given, on the port given) and joins the connector, handler, multilingual
     ''' processor and parameters as the suite's programs do, with message boxes suppressed.
     ''' </summary>
-    Public Function Connect(Optional ByVal sDatabaseFile As String = Nothing) As clsConnectionVars
+    Public Function Connect(Optional ByVal sDatabaseFile As String = Nothing, Optional ByVal sPortNo As String = "") As clsConnectionVars
         Dim dbcConnector As New DBConnector.SQLServer
-        If Not dbcConnector.OpenConnection("localhost", "", If(sDatabaseFile, CreateDatabase()), "", "") Then Throw dbcConnector.GetErrorException()
+        If Not dbcConnector.OpenConnection("localhost", sPortNo, If(sDatabaseFile, CreateDatabase()), "", "") Then Throw dbcConnector.GetErrorException()
         Dim chlHandler As New CentralHandlerLibrary.Handler("DBStructure.Tests", True, 15000, False, Path.Combine(Path.GetTempPath(), "DBStructure.Tests.log"), "1.0")
         chlHandler.DatabaseObject = dbcConnector
         Dim prmParameters As New ManageParameters.clsManageParameters

@@ -1,0 +1,156 @@
+''' <summary>
+''' The mail-merge statements that the e-mail builders merge their documents with: a template's MERGEFIELDs
+''' are filled from the statement that the e-mail type's EXPORT_MAILING_TYPE row names, for the builder's document.
+''' </summary>
+Public Class MailMergeTests
+
+    ''' <summary>The EMAIL_TEMPLATE folder, where the templates' RTF files are kept.</summary>
+    Private Shared Function PrepareFolder(typConnection As clsConnectionVars) As String
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "MailMergeTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sFolder)
+        Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
+        Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = sFolder}, typConnection))
+        Return sFolder
+    End Function
+
+    ''' <summary>
+    ''' Sets the e-mail type (looked up by its number, naming sStatement) and an active template whose RTF holds one
+    ''' MERGEFIELD each of sFields, then merges it for the document as the builders do.
+    ''' </summary>
+    Private Shared Function Merge(typConnection As clsConnectionVars, sFolder As String, eType As EnumEmailAndExportType, sStatement As String, lReferenceID As Long, ParamArray sFields As String()) As String
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', @Code, @Code, @Enum, @Statement)",
+                                                       New Hashtable From {{"@Code", CStr(CInt(eType))}, {"@Enum", CInt(eType)}, {"@Statement", sStatement}}))
+        Dim lMailTypeID As Long = typConnection.dbcConnector.Identity
+        ' The parameter lists are read once and kept; a list changed since is read again, as after editing it.
+        clsParamVar.Reset(typConnection, "EXPORT_MAILING_TYPE")
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = eType.ToString, .TemplateForID = lMailTypeID, .Sender = "office@example.test",
+                                                               .Subject = eType.ToString, .Active = 1, .Filename = "", .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".RTF"), "{\rtf1\ansi " & String.Join(" / ", sFields.Select(Function(s) "{\field{\*\fldinst MERGEFIELD " & s & "}{\fldrslt x}}")) & "}")
+
+        Return clsEmailTemplate.GetEmailTemplate(eType, lReferenceID, typConnection, False, 0)._TemplateContent_TXT.ToString.Trim
+    End Function
+
+    Private Shared Function AddDebtor(typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    <Fact>
+    Public Sub SupportNoteMailMergesTheNoteItsCustomerAndItsAllocatedUser()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Dim lDebtorID As Long = AddDebtor(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        Dim colNote As New Hashtable From {{"@Debtor", lDebtorID}, {"@User", typConnection.dbcConnector.Identity}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Support_Notes] ([TxnNo], [DebtorID], [AllocatedToID], [NoteDescription]) VALUES ('SN0042', @Debtor, @User, 'Printer offline')", colNote))
+
+        Dim sText As String = Merge(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", typConnection.dbcConnector.Identity, "TxnNo", "NoteDescription", "DebtorName", "AllocatedTo")
+
+        Assert.Equal("SN0042 / Printer offline / Acme Pty Ltd / Anna Lee", sText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub DataWizardReportAndFormMailMergeTheirNames()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [DWZ_Report] ([Name], [Description], [ExportFileName]) VALUES ('Sales', 'Sales by month', 'sales.pdf')"))
+        Dim lReportID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [DWZ_Form] ([Code], [Name], [Description]) VALUES ('INV', 'Invoice form', 'Invoices')"))
+        Dim lFormID As Long = typConnection.dbcConnector.Identity
+
+        Assert.Equal("Sales by month / sales.pdf", Merge(typConnection, sFolder, EnumEmailAndExportType.DataWizardReport, "MAILMERGE_DATAWIZARD_REPORT", lReportID, "Description", "ExportFileName"))
+        Assert.Equal("INV / Invoice form", Merge(typConnection, sFolder, EnumEmailAndExportType.DataWizardForm, "MAILMERGE_DATAWIZARD_FORM", lFormID, "Code", "Name"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderImportExceptionsMailMergeTheirTaskSchedule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TaskSchedule] ([ScheduleName], [Description]) VALUES ('CO import', 'Nightly order import')"))
+
+        Dim sText As String = Merge(typConnection, sFolder, EnumEmailAndExportType.CustomerOrderImportExceptions, "MAILMERGE_CO_IMPORT_EXCEPTIONS", typConnection.dbcConnector.Identity, "ScheduleName", "Description")
+
+        Assert.Equal("CO import / Nightly order import", sText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceMailMergesItsCustomerAndTheCompany()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Dim lDebtorID As Long = AddDebtor(typConnection)
+        ' The company name as the mail merges name it.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('DOCUMENT_COMPANY_INFO_FIELD_MATCH', 'CompanyName', 'Acme Logistics')"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [TotalAmount]) VALUES ('INV-9', @Debtor, 110)", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Dim sText As String = Merge(typConnection, sFolder, EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE", typConnection.dbcConnector.Identity, "InvoiceNo", "DebtorName", "CompanyName")
+
+        Assert.Equal("INV-9 / Acme Pty Ltd / Acme Logistics", sText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub StatementMailMergesTheCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Dim lDebtorID As Long = AddDebtor(typConnection)
+
+        Dim sText As String = Merge(typConnection, sFolder, EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT", lDebtorID, "DebtorNo", "DebtorName")
+
+        Assert.Equal("ACME / Acme Pty Ltd", sText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderMailMergesTheOrderAndWhoEnteredIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('BOB', 'Bob Stone')"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo], [SupplierName], [EnteredByID]) VALUES ('PO-5', 'Bolts Ltd', @User)", New Hashtable From {{"@User", typConnection.dbcConnector.Identity}}))
+
+        Dim sText As String = Merge(typConnection, sFolder, EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER", typConnection.dbcConnector.Identity, "OrderNo", "SupplierName", "EnteredBy")
+
+        Assert.Equal("PO-5 / Bolts Ltd / Bob Stone", sText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentMailMergesTheConsignmentAndItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Dim lDebtorID As Long = AddDebtor(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [DebtorID], [ReceiverName]) VALUES ('CN100', @Debtor, 'Widget Shop')", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Dim sText As String = Merge(typConnection, sFolder, EnumEmailAndExportType.Consignment_ForDebtor, "MAILMERGE_CONSIGNMENT", typConnection.dbcConnector.Identity, "Consignment_Number", "ReceiverName", "DebtorName")
+
+        Assert.Equal("CN100 / Widget Shop / Acme Pty Ltd", sText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub RejectedCustomerOrderMailMergesItsLineCustomerAndProduct()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Dim lDebtorID As Long = AddDebtor(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('BOLT10', 'Bolt 10 mm')"))
+        Dim colLine As New Hashtable From {{"@Debtor", lDebtorID}, {"@Product", typConnection.dbcConnector.Identity}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [EmailLogLines] ([RefID], [NumField1], [NumField2], [TextField1], [TextField2], [TextField3]) VALUES (@Debtor, @Product, @Debtor, 'SO-77', 'PO 1234', 'orders.csv')", colLine))
+
+        Dim sText As String = Merge(typConnection, sFolder, EnumEmailAndExportType.RejectedCustomerOrder, "MAILMERGE_REJECTED_CUSTOMER_ORDER", typConnection.dbcConnector.Identity, "OrderReference", "CustomerReference", "DebtorName", "ProductCode")
+
+        Assert.Equal("SO-77 / PO 1234 / Acme Pty Ltd / BOLT10", sText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+End Class
