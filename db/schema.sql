@@ -11455,9 +11455,10 @@ CREATE TABLE [DataMapDesignLayout] (
     [Value] NVARCHAR(255) NULL
 )
 GO
--- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name.
+-- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name; a row's ID is its
+-- UN number, which the insert writes.
 CREATE TABLE [DG_UNIDInfo] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ID] INT NOT NULL PRIMARY KEY,
     [UNIDText] NVARCHAR(MAX) NULL,
     [DGClassID] INT NOT NULL DEFAULT 0,
     [DGClassText] NVARCHAR(MAX) NULL,
