@@ -181,4 +181,55 @@ Public Class ServicesRecordsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SyncDatabaseJobAndScheduleAreSavedAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDatabase As New cls_SYN_Database With {.Code = "SITE1", .Name = "Site one", .DBServerAddress = "localhost", .DBServerPortNo = "1433", .DBName = "site1", .DBUserName = "sync", .DBUserPassword = "pw"}
+        Assert.True(clsSYN_Database.InsertSYN_Database(typDatabase, typConnection))
+        typDatabase = clsSYN_Database.GetSYN_Database(" WHERE [Code] = " & typConnection.dbcConnector.Str2SQL("SITE1"), typConnection)
+        Dim typJob As New cls_SYN_Job With {.Code = "PRODUCTS", .Description = "Send products", .DBReferenceID = typDatabase.ID, .SQLStatement = "SELECT * FROM [Product]"}
+        Assert.True(clsSYN_Job.InsertSYN_Job(typJob, typConnection))
+        typJob = clsSYN_Job.GetSYN_Job(" WHERE [Code] = " & typConnection.dbcConnector.Str2SQL("PRODUCTS"), typConnection)
+        Dim typSchedule As New cls_SYN_Schedule With {.Code = "NIGHTLY", .Name = "Every night", .JobID = typJob.ID, .StartDateTime = #2026-05-01 23:00#, .EndDateTime = #2026-12-31 23:00#, .Frequency = 1}
+        Assert.True(clsSYN_Schedule.InsertSYN_Schedule(typSchedule, typConnection))
+
+        Dim typRead As cls_SYN_Schedule = clsSYN_Schedule.GetSYN_Schedule(" WHERE [Code] = " & typConnection.dbcConnector.Str2SQL("NIGHTLY"), typConnection)
+        Assert.Equal(typJob.ID, typRead.JobID)
+        Assert.Equal("site1", clsSYN_Database.GetSYN_Database(clsSYN_Job.GetSYN_Job(typRead.JobID, typConnection).DBReferenceID, typConnection).DBName)
+        typRead.Name = "Every weeknight"
+        Assert.True(clsSYN_Schedule.UpdateSYN_Schedule(typRead, typConnection))
+        Assert.Equal("Every weeknight", clsSYN_Schedule.GetSYN_Schedule(typRead.ID, typConnection).Name)
+        Assert.True(clsSYN_Job.IsExist_SYN_Job("PRODUCTS", typConnection))
+        Assert.True(clsSYN_Database.IsExist_SYN_Database("SITE1", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ImportMappingIsSavedAndFoundByItsTypeAndData()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typMapping As New cls_ImportMapping With {.MappingType = eImportMappingType.EDI_SenderReceiver, .MappingData = "ACME-DC", .Description = "Acme DC", .ReferenceID = 42}
+
+        Assert.True(clsImportMapping.InsertImportMapping(typMapping, typConnection))
+        Dim typRead As cls_ImportMapping = clsImportMapping.GetImportMapping(eImportMappingType.EDI_SenderReceiver, "ACME-DC", typConnection)
+        Assert.Equal(42L, typRead.ReferenceID)
+        Assert.True(clsImportMapping.IsExist_ImportMapping(eImportMappingType.EDI_SenderReceiver, "ACME-DC", typConnection))
+        typRead.ReferenceID = 43
+        Assert.True(clsImportMapping.UpdateImportMapping(typRead, typConnection))
+        Assert.Equal(43L, clsImportMapping.GetImportMapping(typRead.ID, typConnection).ReferenceID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DataMapDesignLayoutsAreSavedAndReadBackForTheirSelect()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstLayouts As New List(Of cls_DataMapDesignLayout) From {
+            New cls_DataMapDesignLayout With {.DataMapSelectID = 9, .TableTypeEnum = 1, .TableName = "Debtor", .Attribute = "Left", .Value = "120"},
+            New cls_DataMapDesignLayout With {.DataMapSelectID = 9, .TableTypeEnum = 1, .TableName = "Debtor", .Attribute = "Top", .Value = "40"}}
+
+        clsDataMapDesignLayout.SaveDataMapDesignLayout(lstLayouts, typConnection)
+        Dim lstRead As List(Of cls_DataMapDesignLayout) = clsDataMapDesignLayout.GetDataMapDesignLayouts(" WHERE [DataMapSelectID] = 9", typConnection)
+        Assert.Equal({"Left=120", "Top=40"}, lstRead.Select(Function(l) l.Attribute & "=" & l.Value).OrderBy(Function(s) s).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

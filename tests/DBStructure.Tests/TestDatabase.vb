@@ -25,17 +25,36 @@ Public Module TestDatabase
     End Function
 
     Private _sTemplateFile As String
+    Private ReadOnly _lstFiles As New List(Of String)
 
-    ''' <summary>A new database file made from db/schema.sql: a copy of the one built for the first test of the run.</summary>
+    ''' <summary>A new database file made from db/schema.sql: a copy of the one built for the first test of the run. The run's files are deleted as it ends.</summary>
     Public Function CreateDatabase() As String
         If _sTemplateFile Is Nothing Then
             _sTemplateFile = BuildDatabase()
+            _lstFiles.Add(_sTemplateFile)
             KeepAppConfig()
+            AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf DeleteFiles
+            AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf DeleteFiles
         End If
         Dim sFile As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".db")
         File.Copy(_sTemplateFile, sFile)
+        SyncLock _lstFiles
+            _lstFiles.Add(sFile)
+        End SyncLock
         Return sFile
     End Function
+
+    Private Sub DeleteFiles(sender As Object, e As EventArgs)
+        SyncLock _lstFiles
+            For Each sFile In _lstFiles
+                Try
+                    File.Delete(sFile)
+                Catch ex As IOException
+                End Try
+            Next
+            _lstFiles.Clear()
+        End SyncLock
+    End Sub
 
     ''' <summary>
     ''' Mono's System.Web, on its first use (the printouts' HttpUtility), puts its own configuration
