@@ -12135,9 +12135,10 @@ CREATE TABLE [DataMapDesignLayout] (
     [Value] NVARCHAR(255) NULL
 )
 GO
--- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name.
+-- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name; a row's ID is its
+-- UN number, which the insert writes.
 CREATE TABLE [DG_UNIDInfo] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ID] INT NOT NULL PRIMARY KEY,
     [UNIDText] NVARCHAR(MAX) NULL,
     [DGClassID] INT NOT NULL DEFAULT 0,
     [DGClassText] NVARCHAR(MAX) NULL,
@@ -12959,5 +12960,100 @@ BEGIN
     SELECT @EmailLogHeaderID = [HeaderID] FROM [EmailLogLines] WHERE [ID] = @EmailLogLineID
     EXEC [dbo].[UpdateEmailLogHeaderStatus] @EmailLogHeaderID
 END
+GO
+-- Client preferences' saved defaults (frmClientPrefValuesListing runs it as it opens): a default taken from a
+-- parameter list (the CLIENT_PREFERENCES_FIELDS row's TextField1, no reference table in NumField2) gets that
+-- parameter's code and description again; one whose parameter is gone keeps its ID with no code, which the
+-- listing's "invalid entries only" shows.
+CREATE PROCEDURE [dbo].[PopulateClientPrefDefaultDesc]
+AS
+BEGIN
+    UPDATE [ClientPreferences]
+    SET [DefaultCode] = (SELECT [D].[Code] FROM [Param] [D] INNER JOIN [Param] [F] ON [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName]
+                         WHERE [D].[ID] = [ClientPreferences].[DefaultID] AND [D].[Param] = [F].[TextField1]),
+        [DefaultDesc] = (SELECT [D].[Description] FROM [Param] [D] INNER JOIN [Param] [F] ON [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName]
+                         WHERE [D].[ID] = [ClientPreferences].[DefaultID] AND [D].[Param] = [F].[TextField1])
+    WHERE [DefaultID] > 0
+      AND EXISTS (SELECT 1 FROM [Param] [F] WHERE [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName] AND ISNULL([F].[NumField2], 0) = 0)
+END
+GO
+-- The listings of client preferences: each field's saved default (frmClientPrefValuesListing, which narrows
+-- it by DefaultID and DefaultCode), and the preference groups (frmClientPreferencesListing, whose Edit opens
+-- the group from its first column, ID, and its Description).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('frmClientPrefValuesListing',
+    'SELECT CP.[ID], ISNULL(GRP.[Description], '''') AS [GroupName], CP.[FieldName], ISNULL(P.[Description], '''') AS [Description], ISNULL(P.[TextField1], '''') AS [ParamName], CP.[DefaultID], CP.[DefaultCode], CP.[DefaultDesc], CP.[Hide], CP.[Mandatory], CP.[LastUpdated] FROM [ClientPreferences] CP LEFT JOIN [Param] P ON P.[Param] = ''CLIENT_PREFERENCES_FIELDS'' AND P.[Code] = CP.[FieldName] LEFT JOIN [Param] GRP ON GRP.[Param] = ''CLIENT_PREFERENCES_GROUPNAME'' AND GRP.[ID] = CP.[GroupNameID]',
+    '[GroupName], [Description]', 'Client preference values')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault]) VALUES
+    ('frmClientPrefValuesListing', 'ID', 'ID', 0, 0, 0),
+    ('frmClientPrefValuesListing', 'GroupName', 'Group', 1, 120, 0),
+    ('frmClientPrefValuesListing', 'Description', 'Preference', 2, 200, 1),
+    ('frmClientPrefValuesListing', 'DefaultID', 'Default ID', 3, 70, 0),
+    ('frmClientPrefValuesListing', 'DefaultCode', 'Default Code', 4, 100, 0),
+    ('frmClientPrefValuesListing', 'DefaultDesc', 'Default Description', 5, 200, 0)
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('frmClientPreferencesListing',
+    'SELECT GRP.[ID], GRP.[Code], GRP.[Description], (SELECT COUNT(*) FROM [Param] P WHERE P.[Param] = ''CLIENT_PREFERENCES_FIELDS'' AND P.[NumField1] = GRP.[ID] AND P.[Active] = 1) AS [Fields] FROM [Param] GRP WHERE GRP.[Param] = ''CLIENT_PREFERENCES_GROUPNAME''',
+    '[Description]', 'Client preferences')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault]) VALUES
+    ('frmClientPreferencesListing', 'ID', 'ID', 0, 0, 0),
+    ('frmClientPreferencesListing', 'Code', 'Code', 1, 120, 1),
+    ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
+    ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
+GO
+-- Where an import template's column goes straight into a pricing table (clsImport: a template field's NumField9,
+-- and NumField8 for quantity break pricing codes, name one of these by ID; CreateTemplateFromPricingCode finds
+-- them by Code): TextField1 the table, TextField2 the field, NumField1 the enumDataType (1 text, 2 date, 3 number).
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [NumField1]) VALUES
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.EffectiveDate', 'Effective date', 'PricingEffectiveDate', 'EffectiveDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.EndDate', 'End date', 'PricingEffectiveDate', 'EndDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.ReviewDate', 'Review date', 'PricingEffectiveDate', 'ReviewDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MaximumQtyType', 'Maximum quantity type', 'PricingEffectiveDate', 'MaximumQtyTypeEnum', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MaximumQty', 'Maximum quantity', 'PricingEffectiveDate', 'MaximumQty', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MinimumValue', 'Minimum value', 'PricingEffectiveDate', 'MinimumValue', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.FixedValue', 'Fixed value', 'PricingEffectiveDate', 'FixedValue', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.QtyFrom', 'Quantity from', 'PricingQuantityBreak', 'QtyFrom', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.QtyTo', 'Quantity to', 'PricingQuantityBreak', 'QtyTo', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.ValuePerUnit', 'Value per unit', 'PricingQuantityBreak', 'ValuePerUnit', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.FixedValue', 'Fixed value (quantity break)', 'PricingQuantityBreak', 'FixedValue', 3)
+GO
+-- More mail-merge statements, one for each kind of document the e-mail builders merge (clsEmailTemplate.GetEmailTemplate):
+-- a support note (new, overdue and closed share it) with its customer and the user it is allocated to; a data
+-- wizard report and form; the task schedule that sends customer order import exceptions; and a rejected customer
+-- order's e-mail line (RefID the customer, NumField1 the product, TextField1 to 3 the order reference, customer
+-- reference and file), which the run filters on EmailLogLines.ID.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_SUPPORT_NOTES',
+    'SELECT * FROM (SELECT SN.[ID], SN.[TxnNo], SN.[TxnDate], SN.[Contact], SN.[ReportedBy], SN.[CustReference], SN.[NoteDescription], SN.[Detail], SN.[FixDetail], SN.[EstCompDate], SN.[CompletedDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ISNULL(U.[Name], '''') AS [AllocatedTo] FROM [Support_Notes] SN LEFT JOIN [Debtor] D ON D.[ID] = SN.[DebtorID] LEFT JOIN [User] U ON U.[ID] = SN.[AllocatedToID]) AS [Support_Notes]',
+    'Support note mail merge'),
+    ('MAILMERGE_DATAWIZARD_REPORT',
+    'SELECT * FROM (SELECT R.[ID], R.[Name], R.[Description], R.[ExportFileName], R.[ExportFilePath], R.[LastUpdated] FROM [DWZ_Report] R) AS [DWZ_Report]',
+    'Data wizard report mail merge'),
+    ('MAILMERGE_DATAWIZARD_FORM',
+    'SELECT * FROM (SELECT F.[ID], F.[Code], F.[Name], F.[Description], F.[DateUpdated] FROM [DWZ_Form] F) AS [DWZ_Form]',
+    'Data wizard form mail merge'),
+    ('MAILMERGE_CO_IMPORT_EXCEPTIONS',
+    'SELECT * FROM (SELECT T.[ID], T.[ScheduleName], T.[Description], T.[LastUpdated] FROM [TaskSchedule] T) AS [TaskSchedule]',
+    'Customer order import exceptions mail merge'),
+    ('MAILMERGE_REJECTED_CUSTOMER_ORDER',
+    'SELECT EmailLogLines.[ID], EmailLogLines.[TextField1] AS [OrderReference], EmailLogLines.[TextField2] AS [CustomerReference], EmailLogLines.[TextField3] AS [FileName], ISNULL(Debtor.[DebtorNo], '''') AS [DebtorCode], ISNULL(Debtor.[DebtorName], '''') AS [DebtorName], ISNULL(Product.[Code], '''') AS [ProductCode], ISNULL(Product.[LongDescription], '''') AS [ProductDesc] FROM [EmailLogLines] LEFT JOIN [Debtor] ON Debtor.[ID] = EmailLogLines.[RefID] LEFT JOIN [Product] ON Product.[ID] = EmailLogLines.[NumField1]',
+    'Rejected customer order mail merge')
+GO
+-- The finance, purchasing and transport documents' mail merges: an invoice or credit note (the run fills the
+-- customer's %DebtorID%, default phone and fax, and the company fields, and filters on [fms_invoiceheader].[ID]),
+-- a customer's statement (filtered on [Debtor].[ID]), a purchase order, and a consignment (%ConsignmentID% filled,
+-- filtered on [TMS_Consignment].[ID]).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_INVOICE',
+    'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[SubTotal], [fms_invoiceheader].[TotalTax], [fms_invoiceheader].[TotalAmount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%Get_Default_Telephone_Nbr%'' AS [DebtorTelephone], ''%Get_Default_Fax_Nbr%'' AS [DebtorFax], ''%CompanyName%'' AS [CompanyName], ''%SystemAuthorName%'' AS [AuthorName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
+    'Invoice mail merge'),
+    ('MAILMERGE_DEBTOR_STATEMENT',
+    'SELECT [Debtor].[ID], [Debtor].[DebtorNo], [Debtor].[DebtorName], [Debtor].[CurrentBalance], ''%Get_Default_Telephone_Nbr%'' AS [DebtorTelephone], ''%CompanyName%'' AS [CompanyName], ''%SystemAuthorName%'' AS [AuthorName] FROM [Debtor]',
+    'Customer statement mail merge'),
+    ('MAILMERGE_PURCHASE_ORDER',
+    'SELECT * FROM (SELECT PO.[ID], PO.[OrderNo], PO.[OrderDate], PO.[DateWanted], PO.[Reference], PO.[SupplierName], PO.[SupplierContact], PO.[ReceiverName], PO.[TotalAmount], ISNULL(U.[Name], '''') AS [EnteredBy] FROM [PurchaseOrder] PO LEFT JOIN [User] U ON U.[ID] = PO.[EnteredByID]) AS [PurchaseOrder]',
+    'Purchase order mail merge'),
+    ('MAILMERGE_CONSIGNMENT',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[Consignment_Date], C.[CustomerReference], C.[SenderName], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
+    'Consignment mail merge')
 GO
 -- ==== End of the schema ====
