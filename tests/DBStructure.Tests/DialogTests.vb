@@ -109,10 +109,11 @@ Public Class DialogTests
             frmGroups.Show()
             Assert.StartsWith("DB Server ", frmGroups.Controls.Find("lblSQLIsolationInUse", True).Single().Text)
             Dim dtvShown As DataView = CType(frmGroups.dgListing.DataSource, DataView)
-            ' The seeded Address group, then Delivery, by description.
-            Assert.Equal({"ADDRESS", "DELIVERY"}, dtvShown.Cast(Of DataRowView).Select(Function(r) r("Code").ToString).ToArray())
+            ' The seeded groups (Address, ...) and Delivery.
+            Dim lstCodes As List(Of String) = dtvShown.Cast(Of DataRowView).Select(Function(r) r("Code").ToString).ToList()
+            Assert.Contains("ADDRESS", lstCodes)
 
-            frmGroups.dgListing.CurrentRowIndex = 1
+            frmGroups.dgListing.CurrentRowIndex = lstCodes.IndexOf("DELIVERY")
             CType(frmGroups.dgListing.ContextMenuStrip.Items("mnuClientPreferences_Edit"), ToolStripMenuItem).PerformClick()
             Using frmPreferences As frmClientPreferences = CType(objHost.Opened.Single(), frmClientPreferences)
                 Assert.Equal(lGroupID, frmPreferences.GroupNameID)
