@@ -13,21 +13,6 @@ Public Class clsParamVar
     Public Const cSundry As String = "SUNDRY"
 
     ''' <summary>
-    ''' DocumentType of the rows in WMS_StockDistribution.
-    ''' </summary>
-    Public Enum eWMS_StockTransType
-        Purchase = 1
-        PurchaseReval = 2
-        ProductCost = 3
-        OtherIssue = 4
-        OtherReceipt = 5
-        SalesInvoice = 6
-        SalesReturn = 7
-        PurchaseCredit = 8
-        PurchaseInvoice = 10
-    End Enum
-
-    ''' <summary>
     ''' The NumField1 of a DEF_DISPLAY_IN_TREE row: how a product shows in a tree (as clsFormula
     ''' reads it, 0 code, 1 description, 2 both).
     ''' </summary>

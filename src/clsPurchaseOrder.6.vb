@@ -347,7 +347,7 @@ Partial Public Class clsPurchaseOrder
             If bSucceeded And clsClientPreferences.GetClientPrefDefaultID("STORE_STOCK_VALUE_IN_GL", typConnection) = clsYesNoVar.Yes(typConnection) Then
 
                 'Updating StockDistribution record in order for it to be re-calculated.
-                sSQL = clsStockDistribution.GetSQL_UpdateNeedsDistributionFlag(New List(Of Long) From {clsWarehouse.eTransactionTypes.StockMovement, clsWarehouse.eTransactionTypes.Reversal, clsWarehouse.eTransactionTypes.StockRollback},
+                sSQL = clsStockDistribution.GetSQL_UpdateNeedsDistributionFlag(New List(Of Long) From {eStockDistributionType.StockMovement, eStockDistributionType.Reversal, eStockDistributionType.StockRollback},
                                                                                lPurchaseOrderID, DBConnector.YesNoType.Yes, typConnection)
                 bSucceeded = typConnection.dbcConnector.ExecTransaction(sSQL)
 

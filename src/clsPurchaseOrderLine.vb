@@ -961,9 +961,9 @@ UpdateExtMovement_Exit:
             If bProductIsReceipted And bUpdatedCost Then
                 strSQL = "UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & DBConnector.YesNoType.Yes & " WHERE DocumentID = " & typPurchaseOrder.ID
                 If typPurchaseOrder.FinancialStatusID = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_FIN_STATUS", 5) Then 'Purchase Order Revalue
-                    strSQL = strSQL & " AND DocumentType = " & clsParamVar.eWMS_StockTransType.PurchaseReval
+                    strSQL = strSQL & " AND DocumentType = " & eStockDistributionType.PurchaseReval
                 Else
-                    strSQL = strSQL & " AND DocumentType = " & clsParamVar.eWMS_StockTransType.Purchase
+                    strSQL = strSQL & " AND DocumentType = " & eStockDistributionType.PurchaseOrderReceived
                 End If
                 bProductIsReceipted = typConnection.dbcConnector.ExecTransaction(strSQL)
             End If
@@ -1082,8 +1082,8 @@ UpdateExtMovement_Exit:
 
             '  Update Stock redistribution lines
             strSQL = strSQL & " UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & DBConnector.YesNoType.Yes & " WHERE DocumentType IN ("
-            strSQL = strSQL & clsParamVar.eWMS_StockTransType.OtherIssue & "," & clsParamVar.eWMS_StockTransType.OtherReceipt & "," & clsParamVar.eWMS_StockTransType.PurchaseInvoice
-            strSQL = strSQL & ", " & clsParamVar.eWMS_StockTransType.PurchaseCredit & ", " & clsParamVar.eWMS_StockTransType.SalesReturn & ", " & clsParamVar.eWMS_StockTransType.SalesInvoice
+            strSQL = strSQL & eStockDistributionType.OtherIssue & "," & eStockDistributionType.OtherReceipt & "," & eStockDistributionType.PurchaseOrderInvoiced
+            strSQL = strSQL & ", " & eStockDistributionType.PurchaseCredit & ", " & eStockDistributionType.SalesReturn & ", " & eStockDistributionType.SalesInvoice
             strSQL = strSQL & ") AND ProductID = " & lProductID & " AND DocumentDate >= " & typConnection.dbcConnector.Date2SQL(typPurchaseOrder.ReceiptDate.Date)
 
 
@@ -1170,7 +1170,7 @@ UpdateExtMovement_Exit:
 
                     bOK = clsWMS_StockRevaluation.UpdateWMS_StockRevaluation(typRevalue, typConnection, True)
                     strSQL = "UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & DBConnector.YesNoType.Yes &
-                        ", DistributedAmount = 0 WHERE DocumentType = " & clsParamVar.eWMS_StockTransType.ProductCost &
+                        ", DistributedAmount = 0 WHERE DocumentType = " & eStockDistributionType.StockRevaluation &
                         " AND DocumentID = " & typRevalue.ID
                     If bOK Then bOK = typConnection.dbcConnector.ExecTransaction(strSQL)
                     If Not bOK Then

@@ -249,11 +249,11 @@ Public Class clsStocktake
                     sSQLString &= " WHERE WMS_StockTransaction.WarehouseID = " & .WarehouseID
                     ' Stock adjustments are excluded, so a stocktake's own postings never make its
                     ' products look changed.
-                    sSQLString &= " AND TransactionType <> " & DBStructure.clsWarehouse.eTransactionTypes.Stock_Adjustment & vbNewLine
+                    sSQLString &= " AND TransactionType <> " & DBStructure.StockTransType.STOCKADJUST & vbNewLine
                     ' With _IgnoreReceipts, receipts also do not count as activity for the
                     ' precount test.
                     If ._IgnoreReceipts Then
-                        sSQLString &= " AND TransactionType <> " & DBStructure.clsWarehouse.eTransactionTypes.Receipts & vbNewLine
+                        sSQLString &= " AND TransactionType <> " & DBStructure.StockTransType.STOCKRECEIPT & vbNewLine
                     End If
                     sSQLString &= "   GROUP BY WMS_StockTransaction.ProductID " & vbNewLine
                     sSQLString &= " ) AS LastTrans ON LastTrans.ProductID = StockLines.ProductID " & vbNewLine
@@ -438,9 +438,9 @@ Public Class clsStocktake
             sSqlString &= "     WHERE StocktakeLine.ProductID = WMS_ProdWH.ProductID) AS LastStockDate"
             sSqlString &= " , (SELECT MAX(WMS_StockTransaction.TransactionDate) AS LastTransDate FROM WMS_StockTransaction "
             sSqlString &= "    WHERE WMS_StockTransaction.WarehouseID = " & lWarehouseID & " AND WMS_StockTransaction.ProductID = WMS_ProdWH.ProductID"
-            sSqlString &= "    AND WMS_StockTransaction.TransactionType <> " & DBStructure.clsWarehouse.eTransactionTypes.Stock_Adjustment & vbNewLine
+            sSqlString &= "    AND WMS_StockTransaction.TransactionType <> " & DBStructure.StockTransType.STOCKADJUST & vbNewLine
             If bIgnoreReceipts Then
-                sSqlString &= " AND WMS_StockTransaction.TransactionType <> " & DBStructure.clsWarehouse.eTransactionTypes.Receipts & vbNewLine
+                sSqlString &= " AND WMS_StockTransaction.TransactionType <> " & DBStructure.StockTransType.STOCKRECEIPT & vbNewLine
             End If
             sSqlString &= " ) AS LastTransDate"
             sSqlString &= " FROM WMS_ProdWH "
@@ -560,7 +560,7 @@ Public Class clsStocktake
                 ' dbo.ApplyStockTransaction one at a time, after all of them have been inserted.
                 sSQLString &= " DECLARE @StockTransID AS Bigint " & vbNewLine
                 sSQLString &= " DECLARE Csr Cursor LOCAL FOR " & vbNewLine
-                sSQLString &= " SELECT ID FROM WMS_StockTransaction WHERE TransactionType = " & DBStructure.clsWarehouse.eTransactionTypes.Stock_Adjustment _
+                sSQLString &= " SELECT ID FROM WMS_StockTransaction WHERE TransactionType = " & DBStructure.StockTransType.STOCKADJUST _
                         & " AND ReferenceID = " & typLineEntryList(lIndex) & vbNewLine
                 sSQLString &= " OPEN Csr " & vbNewLine
                 sSQLString &= " FETCH NEXT FROM Csr INTO @StockTransID " & vbNewLine
@@ -1049,7 +1049,7 @@ Public Class clsStocktake
             sSQLString &= "    + CAST(DATEPART(Month,S.DateCreated) AS NVarchar(2)) + '-' "
             sSQLString &= "    + CAST(DATEPART(Day,S.DateCreated) AS NVarchar(2)) AS DateTime)" & vbNewLine
 
-            sSQLString &= "  ," & DBStructure.clsWarehouse.eTransactionTypes.Stock_Adjustment & vbNewLine
+            sSQLString &= "  ," & DBStructure.StockTransType.STOCKADJUST & vbNewLine
             sSQLString &= "  ," & lStocktakeID & vbNewLine
             sSQLString &= "  ," & typConnection.chlHandler.UserID & vbNewLine
             sSQLString &= "  , SL.[ReasonID] " & vbNewLine
@@ -1137,7 +1137,7 @@ Public Class clsStocktake
             sSQLString &= "   , CAST(CAST(DATEPART(YEAR,@DateCreated) AS NVarchar(4)) + '-' "
             sSQLString &= "    + CAST(DATEPART(Month,@DateCreated) AS NVarchar(2)) + '-' "
             sSQLString &= "    + CAST(DATEPART(Day,@DateCreated) AS NVarchar(2)) AS DateTime)" & vbNewLine
-            sSQLString &= "   , " & DBStructure.clsWarehouse.eTransactionTypes.Stock_Adjustment & ", " & lStocktakeID & ", " & typConnection.chlHandler.UserID & ", 0, ProdAltUOM.ID, CountQty - WIPQty AS TransQty " & vbNewLine
+            sSQLString &= "   , " & DBStructure.StockTransType.STOCKADJUST & ", " & lStocktakeID & ", " & typConnection.chlHandler.UserID & ", 0, ProdAltUOM.ID, CountQty - WIPQty AS TransQty " & vbNewLine
             sSQLString &= "   FROM StocktakeLine"
             sSQLString &= "   INNER JOIN Product ON Product.ID = StocktakeLine.ProductID "
             sSQLString &= "   INNER JOIN ProdAltUOM ON ProdAltUOM.ProductID = Product.ID AND ProdAltUOM.UOMID = Product.SOH_UOMID "

@@ -164,8 +164,8 @@ Public Class clsStockDistribution
                 ' the same DocumentID are set to NO as well. The match is on DocumentID and
                 ' type only, not on ProductID, so every product's stock-taking row for that
                 ' document is changed.
-                If .DocumentType = ICS_Enums.cls_ICS_Enums.DOCUMENTIDS.IncomingInvoiceDocumentType And .NeedsRedistributionFlag = ICS_Enums.cls_ICS_Enums.NO Then
-                    sSQL &= " UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & ICS_Enums.cls_ICS_Enums.NO & " WHERE DocumentID = " & .DocumentID & " AND DocumentType = " & ICS_Enums.cls_ICS_Enums.DOCUMENTIDS.StockTakingDocumentType
+                If .DocumentType = eStockDistributionType.PurchaseOrderInvoiced And .NeedsRedistributionFlag = ICS_Enums.cls_ICS_Enums.NO Then
+                    sSQL &= " UPDATE WMS_StockDistribution SET NeedsRedistributionFlag = " & ICS_Enums.cls_ICS_Enums.NO & " WHERE DocumentID = " & .DocumentID & " AND DocumentType = " & eStockDistributionType.StockTaking
                 End If
             End With
         Catch ex As Exception

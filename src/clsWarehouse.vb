@@ -21,18 +21,6 @@ Public Class clsWarehouse
     ''' </summary>
     Private Shared _typWarehouseDefaults As clsDefaultValueVar
 
-    ''' <summary>
-    ''' Kinds of stock transaction, stored in WMS_StockTransaction.TransactionType and in the
-    ''' DocumentType of their WMS_StockDistribution rows. Those with a StockTransType keep its number.
-    ''' </summary>
-    Public Enum eTransactionTypes
-        Receipts = StockTransType.STOCKRECEIPT
-        StockMovement = StockTransType.STOCKMOVEMENT
-        Stock_Adjustment = StockTransType.STOCKADJUST
-        Reversal = 23
-        StockRollback = 24
-    End Enum
-
 #Region " Get Warehouse "
     ''' <summary>
     ''' Several warehouses may share a debtor; only the first row returned is used.

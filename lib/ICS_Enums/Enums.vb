@@ -142,13 +142,7 @@ Public Enum enumLANTAVIAMenuItemType
     DataWizard = 1
 End Enum
 
-''' <summary>Flag values and document types of the warehouse stock distribution.</summary>
+''' <summary>Flag values of the warehouse stock distribution.</summary>
 Public Class cls_ICS_Enums
     Public Const NO As Integer = 0
-
-    ''' <summary>WMS_StockDistribution.DocumentType.</summary>
-    Public Enum DOCUMENTIDS
-        IncomingInvoiceDocumentType = 1
-        StockTakingDocumentType = 2
-    End Enum
 End Class

@@ -1,4 +1,4 @@
-''' <summary>Stock jobs on the stand-in database: regrades, re-order runs, revaluations, storage charges and a stock order's charges.</summary>
+''' <summary>Stock jobs on the stand-in database: regrades, re-order runs, revaluations and their distribution rows, storage charges and a stock order's charges.</summary>
 Public Class StockTests
 
     ''' <summary>A warehouse with bin A-01 holding 10 of an ungraded product counted in each. Returns {warehouse, bin, product, batch bin}.</summary>
@@ -100,6 +100,51 @@ Public Class StockTests
         Assert.Equal(20.0, lstRead.Single().SOHQty)
         Assert.Equal(2.5, lstRead.Single().NewCostPrice)
         Assert.True(lstRead.Single()._NeedsDistribution)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ARevaluationCostedAgainByItsOrderAwaitsDistributionAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty], [Active]) VALUES (7, 1, 20, 1)"))
+        Assert.True(clsWMS_StockRevaluation.InsertStockRevaluationForAllWarehouses(New cls_WMS_StockRevaluation With {.ProductID = 7, .PrevCostPrice = 2, .NewCostPrice = 2.5, .UpdatedDate = Today, .PurchaseOrderID = 15}, typConnection))
+        Dim lRevaluationID As Long = clsWMS_StockRevaluation.GetWMS_StockRevaluationList(" WHERE [WMS_StockRevaluation].[ProductID] = 7", typConnection, True).Single().ID
+        ' The revaluation has been distributed once.
+        Assert.True(clsStockDistribution.InsertWMS_StockDistribution(New cls_WMS_StockDistribution With {.ProductID = 7, .DocumentType = eStockDistributionType.StockRevaluation, .DocumentID = lRevaluationID,
+            .DocumentDate = Today, .DistributedAmount = 10, .NeedsRedistributionFlag = DBConnector.YesNoType.No}, typConnection))
+        Assert.False(clsWMS_StockRevaluation.GetWMS_StockRevaluationList(" WHERE [WMS_StockRevaluation].[ProductID] = 7", typConnection, True).Single()._NeedsDistribution)
+
+        typConnection.dbcConnector.BeginTransaction()
+        Assert.True(clsPurchaseOrderLine.SaveStockRevaluations(7, New cls_PurchaseOrder With {.ID = 15, .WarehouseID = 3, .ReceiptDate = Today}, 2, 2.75D, False, False, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Dim typRead As cls_WMS_StockRevaluation = clsWMS_StockRevaluation.GetWMS_StockRevaluationList(" WHERE [WMS_StockRevaluation].[ProductID] = 7", typConnection, True).Single()
+        Assert.Equal(2.75, typRead.NewCostPrice)
+        Assert.True(typRead._NeedsDistribution)
+        Assert.Equal(0.0, clsStockDistribution.GetWMS_StockDistribution(" WHERE [DocumentID] = " & lRevaluationID, typConnection).DistributedAmount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoicesDistributionSavedAsDistributedClearsTheStockTakingRowsOfItsDocument()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each typRow As cls_WMS_StockDistribution In {New cls_WMS_StockDistribution With {.DocumentType = eStockDistributionType.PurchaseOrderInvoiced, .DocumentID = 42},
+                                                         New cls_WMS_StockDistribution With {.DocumentType = eStockDistributionType.StockTaking, .DocumentID = 42},
+                                                         New cls_WMS_StockDistribution With {.DocumentType = eStockDistributionType.StockTaking, .DocumentID = 43}}
+            typRow.ProductID = 7
+            typRow.DocumentDate = Today
+            typRow.NeedsRedistributionFlag = DBConnector.YesNoType.Yes
+            Assert.True(clsStockDistribution.SaveWMS_StockDistribution(typRow, typConnection))
+        Next
+        Dim typInvoiceRow As cls_WMS_StockDistribution = clsStockDistribution.GetWMS_StockDistribution(" WHERE [DocumentType] = " & eStockDistributionType.PurchaseOrderInvoiced, typConnection)
+        typInvoiceRow.DistributedAmount = 30
+        typInvoiceRow.NeedsRedistributionFlag = DBConnector.YesNoType.No
+
+        Assert.True(clsStockDistribution.SaveWMS_StockDistribution(typInvoiceRow, typConnection))
+
+        Assert.Equal(0, clsStockDistribution.GetWMS_StockDistribution(" WHERE [DocumentType] = " & eStockDistributionType.StockTaking & " AND [DocumentID] = 42", typConnection).NeedsRedistributionFlag)
+        Assert.Equal(1, clsStockDistribution.GetWMS_StockDistribution(" WHERE [DocumentType] = " & eStockDistributionType.StockTaking & " AND [DocumentID] = 43", typConnection).NeedsRedistributionFlag)
+        Assert.Equal(30.0, clsStockDistribution.GetWMS_StockDistribution(typInvoiceRow.ID, typConnection).DistributedAmount)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
