@@ -800,8 +800,8 @@ UpdateExtMovement_Exit:
                     typProductCost = clsProductCost.GetProductCost(typPurchaseOrder.ReceiptDate.Date, row("ProductID"), typConnection.chlHandler, typConnection.prmParameters)
                 End If
 
-                decQtyReceived = dUnitCost(row("ProductID"))
-                decLineCost = dApplied(row("ProductID"))
+                decQtyReceived = dUnitCost(CLng(row("ProductID")))
+                decLineCost = dApplied(CLng(row("ProductID")))
                 decPrincipalStock = CDec(row("CurrentStockOnHand"))
 
                 If bIsReversal Then
