@@ -7451,9 +7451,7 @@ CREATE TABLE [RMS_Transfers] (
     [Descendants] INT NOT NULL DEFAULT 0,
     [ParentTfrID] INT NOT NULL DEFAULT 0,
     [EmployeeID] INT NOT NULL DEFAULT 0,
-    [Details] NVARCHAR(255) NULL,
-    [CurStatusID] INT NOT NULL DEFAULT 0,
-    [PrevStatusID] INT NOT NULL DEFAULT 0
+    [Details] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [RMS_PickPutaway] (
@@ -7624,8 +7622,7 @@ CREATE TABLE [StockRegrade] (
     [ReasonID] INT NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL,
     [EnteredByID] INT NOT NULL DEFAULT 0,
-    [DateEntered] DATETIME NULL,
-    [OnlyOwnStock] INT NOT NULL DEFAULT 0
+    [DateEntered] DATETIME NULL
 )
 GO
 CREATE TABLE [StockRegradeLine] (
@@ -8114,6 +8111,366 @@ CREATE TABLE [WMS_ConsolChargeSummary] (
 )
 GO
 -- (issue 14 writes here)
+-- Product functions other areas call: a product's cost on a date (its latest ProductCost row on or
+-- before the date), a quantity in a product unit (UNIT_OF_MEASURE row; a unit with no ProdAltUOM row, as the stock unit, counts one for one) converted to stock on hand
+-- units, and a product's shelf life in days (ShelfLifeInterval of the INTERVAL row ShelfLifeIntervalID,
+-- whose NumField1 is 1 day, 2 week, 3 month, 4 year).
+CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
+                   WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
+                   ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
+END
+GO
+CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Qty DECIMAL(18,6))
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN @Qty * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
+                          WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
+                          ORDER BY [ID]), 1)
+END
+GO
+CREATE FUNCTION dbo.GetProductShelfLifeDays (@ProductID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN ISNULL((SELECT CASE P_Interval.[NumField1]
+                              WHEN 1 THEN [Product].[ShelfLifeInterval]
+                              WHEN 2 THEN 7 * [Product].[ShelfLifeInterval]
+                              WHEN 3 THEN DATEDIFF(dd, GETDATE(), DATEADD(mm, [Product].[ShelfLifeInterval], GETDATE()))
+                              WHEN 4 THEN DATEDIFF(dd, GETDATE(), DATEADD(yy, [Product].[ShelfLifeInterval], GETDATE()))
+                              ELSE 0 END
+                   FROM [Product]
+                   LEFT JOIN [Param] AS P_Interval ON P_Interval.[ID] = [Product].[ShelfLifeIntervalID]
+                   WHERE [Product].[ID] = @ProductID), 0)
+END
+GO
+-- Receipt and batch card labels: a product's allergens, and for a made product (MakeItem) its components'
+-- allergens, as one text. Nothing in src/ keeps allergens (no table, column or parameter holds them), so
+-- every product has none and the labels print an empty Allergens field.
+CREATE FUNCTION dbo.GetProductAllergens (@ProductID INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    RETURN NULL
+END
+GO
+CREATE FUNCTION dbo.GetProductComponentAllergens (@ProductID INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    RETURN NULL
+END
+GO
+-- Records storage: a record's descendants (RecordID, their ParentID and depth below the record, 1 for its
+-- children), its level (1 for a record without parent), the deepest level below it, the deepest level
+-- reached under it, and the level its deepest descendant would reach if it were placed under a new parent.
+CREATE FUNCTION dbo.RMS_GetDescendants (@RecordID INT, @Level INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH Descendants ([RecordID], [ParentID], [RecordLevel]) AS (
+        SELECT [ID], [ParentID], @Level + 1 FROM [RMS_Records] WHERE [ParentID] = @RecordID AND [ID] <> @RecordID
+        UNION ALL
+        SELECT [RMS_Records].[ID], [RMS_Records].[ParentID], Descendants.[RecordLevel] + 1
+        FROM [RMS_Records] INNER JOIN Descendants ON [RMS_Records].[ParentID] = Descendants.[RecordID]
+    )
+    SELECT [RecordID], [ParentID], [RecordLevel] FROM Descendants
+GO
+CREATE FUNCTION dbo.RMS_GetLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @RecordLevel INT
+    SELECT @RecordLevel = COUNT(*) + 1 FROM [RMS_Records] AS Ancestor
+    CROSS APPLY dbo.RMS_GetDescendants(Ancestor.[ID], 0) AS Descendant
+    WHERE Descendant.[RecordID] = @RecordID
+    RETURN @RecordLevel
+END
+GO
+CREATE FUNCTION dbo.RMS_GetMaxDescLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN ISNULL((SELECT MAX([RecordLevel]) FROM dbo.RMS_GetDescendants(@RecordID, 0)), 0)
+END
+GO
+CREATE FUNCTION dbo.RMS_GetMaxLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN dbo.RMS_GetLevel(@RecordID) + dbo.RMS_GetMaxDescLevel(@RecordID)
+END
+GO
+CREATE FUNCTION dbo.RMS_CheckNewLevel (@ParentID INT, @RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN dbo.RMS_GetLevel(@ParentID) + 1 + dbo.RMS_GetMaxDescLevel(@RecordID)
+END
+GO
+-- Stocktakes: the stock a stocktake counts (one row a batch bin of the warehouse that passes the stocktake's
+-- selection), with ConflictFlag 1 where another stocktake holds the stock (ConflictStocktakeID) and 2 where
+-- some of it is reserved; the products that open documents need until a date; a stock transaction applied
+-- to the bin, batch and warehouse stock it names; and each stocktake line's count set to the sum of its counts.
+CREATE FUNCTION dbo.GetStocktakeStock (@WarehouseID INT, @PrincipalID INT, @ProductID INT, @ProductGroupID INT,
+    @ReportGroupID INT, @CustomerID INT, @OnlyOwnStock INT, @BinLocationID_From INT, @BinLocationID_To INT,
+    @AreaID INT, @DoNotCountWIP INT, @AisleFrom INT, @AisleTo INT, @FinishedStock INT, @ZeroStockFlag INT,
+    @ZeroStockSinceDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT BB.[ID] AS [WHBatchBinID], BB.[SOHQty], BB.[Serial_Batch],
+           CASE WHEN BB.[InStockTake] = 1 THEN 1 WHEN BB.[ReservedQty] <> 0 THEN 2 ELSE 0 END AS [ConflictFlag],
+           CASE WHEN BB.[InStockTake] = 1 THEN ISNULL((SELECT MAX(SL.[StocktakeID]) FROM [StocktakeLine] AS SL WHERE SL.[WHBatchBinID] = BB.[ID]), 0) ELSE 0 END AS [ConflictStocktakeID],
+           BB.[ReservedQty], BB.[PrincipalID], BB.[ProductID], BB.[BinLocationID], BB.[WarehouseID], BB.[GradeID],
+           BB.[UseByDate], BB.[MfgDate], 0 AS [JobID], 0 AS [BatchCardID], 0 AS [WIPStock], 0 AS [PackageID],
+           BB.[SOHQty] AS [LooseStockQty], 0 AS [WIPQty]
+    FROM [WMS_ProdWHBatchBin] AS BB
+    INNER JOIN [Product] ON [Product].[ID] = BB.[ProductID]
+    INNER JOIN [WMS_BinLocation] AS Bin ON Bin.[ID] = BB.[BinLocationID]
+    LEFT JOIN [WMS_BinLocation] AS BinFrom ON BinFrom.[ID] = @BinLocationID_From
+    LEFT JOIN [WMS_BinLocation] AS BinTo ON BinTo.[ID] = @BinLocationID_To
+    WHERE BB.[WarehouseID] = @WarehouseID
+      AND (BB.[SOHQty] <> 0 OR (@ZeroStockFlag = 1 AND BB.[LastMovement] >= @ZeroStockSinceDate))
+      AND (@PrincipalID = 0 OR BB.[PrincipalID] = @PrincipalID)
+      AND (@ProductID = 0 OR BB.[ProductID] = @ProductID)
+      AND (@ProductGroupID = 0 OR [Product].[ProductGroupID] = @ProductGroupID)
+      AND (@ReportGroupID = 0 OR EXISTS (SELECT [ID] FROM [ProdReportGroup] WHERE [ProdReportGroup].[ProductID] = BB.[ProductID] AND [ProdReportGroup].[GroupID] = @ReportGroupID))
+      AND (@CustomerID = 0 OR [Product].[CustomerID] = @CustomerID)
+      AND (@OnlyOwnStock = 0 OR [Product].[CustomerID] = 0)
+      AND (@BinLocationID_From = 0 OR Bin.[Code] >= BinFrom.[Code])
+      AND (@BinLocationID_To = 0 OR Bin.[Code] <= BinTo.[Code])
+      AND (@AreaID = 0 OR Bin.[WHAreaID] = @AreaID)
+      AND (@AisleFrom = 0 OR Bin.[Aisle] >= @AisleFrom)
+      AND (@AisleTo = 0 OR Bin.[Aisle] <= @AisleTo)
+      AND (@FinishedStock <> 1 OR [Product].[MakeItem] = 0)
+)
+GO
+CREATE FUNCTION dbo.GetProductsNeededUntilDate (@WarehouseID INT, @UntilDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT COL.[ProductID] FROM [CustomerOrderLine] AS COL
+    INNER JOIN [CustomerOrder] AS CO ON CO.[ID] = COL.[CustomerOrderID]
+    WHERE CO.[WarehouseID] = @WarehouseID AND CO.[DespatchDate] <= @UntilDate AND COL.[QtyShipped] < COL.[QtyOrdered]
+    UNION
+    SELECT SOL.[ProductID] FROM [SalesOrderLine] AS SOL
+    INNER JOIN [SalesOrder] AS SO ON SO.[ID] = SOL.[SalesOrderID]
+    WHERE SO.[WarehouseID] = @WarehouseID AND SO.[DespatchDate] <= @UntilDate AND SOL.[QtyShipped] < SOL.[QtyOrdered]
+)
+GO
+CREATE PROCEDURE dbo.ApplyStockTransaction @TransactionID INT
+AS
+BEGIN
+    INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [GradeID], [UseByDate], [MfgDate], [BinLocationID], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], ISNULL(T.[Serial_Batch], ''), T.[GradeID], T.[UseByDate], T.[MfgDate], T.[BinLocationID], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT BB.[ID] FROM [WMS_ProdWHBatchBin] AS BB
+                      WHERE BB.[PrincipalID] = T.[PrincipalID] AND BB.[ProductID] = T.[ProductID] AND BB.[WarehouseID] = T.[WarehouseID]
+                        AND BB.[BinLocationID] = T.[BinLocationID] AND BB.[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND BB.[GradeID] = T.[GradeID]
+                        AND (BB.[UseByDate] = T.[UseByDate] OR (BB.[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+                        AND (BB.[MfgDate] = T.[MfgDate] OR (BB.[MfgDate] IS NULL AND T.[MfgDate] IS NULL)))
+    UPDATE [WMS_ProdWHBatchBin] SET [SOHQty] = [WMS_ProdWHBatchBin].[SOHQty] + T.[Qty], [LastMovement] = T.[TransactionDate]
+    FROM [WMS_ProdWHBatchBin]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWHBatchBin].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWHBatchBin].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWHBatchBin].[WarehouseID] = T.[WarehouseID] AND [WMS_ProdWHBatchBin].[BinLocationID] = T.[BinLocationID]
+        AND [WMS_ProdWHBatchBin].[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND [WMS_ProdWHBatchBin].[GradeID] = T.[GradeID]
+        AND ([WMS_ProdWHBatchBin].[UseByDate] = T.[UseByDate] OR ([WMS_ProdWHBatchBin].[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+        AND ([WMS_ProdWHBatchBin].[MfgDate] = T.[MfgDate] OR ([WMS_ProdWHBatchBin].[MfgDate] IS NULL AND T.[MfgDate] IS NULL))
+    WHERE T.[ID] = @TransactionID
+    INSERT INTO [WMS_ProdWHBatch] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [GradeID], [UseByDate], [MfgDate], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], ISNULL(T.[Serial_Batch], ''), T.[GradeID], T.[UseByDate], T.[MfgDate], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT B.[ID] FROM [WMS_ProdWHBatch] AS B
+                      WHERE B.[PrincipalID] = T.[PrincipalID] AND B.[ProductID] = T.[ProductID] AND B.[WarehouseID] = T.[WarehouseID]
+                        AND B.[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND B.[GradeID] = T.[GradeID]
+                        AND (B.[UseByDate] = T.[UseByDate] OR (B.[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+                        AND (B.[MfgDate] = T.[MfgDate] OR (B.[MfgDate] IS NULL AND T.[MfgDate] IS NULL)))
+    UPDATE [WMS_ProdWHBatch] SET [SOHQty] = [WMS_ProdWHBatch].[SOHQty] + T.[Qty]
+    FROM [WMS_ProdWHBatch]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWHBatch].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWHBatch].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWHBatch].[WarehouseID] = T.[WarehouseID] AND [WMS_ProdWHBatch].[Serial_Batch] = ISNULL(T.[Serial_Batch], '')
+        AND [WMS_ProdWHBatch].[GradeID] = T.[GradeID]
+        AND ([WMS_ProdWHBatch].[UseByDate] = T.[UseByDate] OR ([WMS_ProdWHBatch].[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+        AND ([WMS_ProdWHBatch].[MfgDate] = T.[MfgDate] OR ([WMS_ProdWHBatch].[MfgDate] IS NULL AND T.[MfgDate] IS NULL))
+    WHERE T.[ID] = @TransactionID
+    INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT PW.[ID] FROM [WMS_ProdWH] AS PW WHERE PW.[PrincipalID] = T.[PrincipalID] AND PW.[ProductID] = T.[ProductID] AND PW.[WarehouseID] = T.[WarehouseID])
+    UPDATE [WMS_ProdWH] SET [SOHQty] = [WMS_ProdWH].[SOHQty] + T.[Qty]
+    FROM [WMS_ProdWH]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWH].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWH].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWH].[WarehouseID] = T.[WarehouseID]
+    WHERE T.[ID] = @TransactionID
+    UPDATE [WMS_StockTransaction] SET [IsProcessed] = 1 WHERE [ID] = @TransactionID
+END
+GO
+CREATE PROCEDURE dbo.SummariseCountLines @StocktakeID INT
+AS
+BEGIN
+    UPDATE [StocktakeLine] SET [CountQty] = (SELECT SUM(C.[CountQty]) FROM [StocktakeLineCount] AS C WHERE C.[StocktakeLineID] = [StocktakeLine].[ID])
+    WHERE [StocktakeLine].[StocktakeID] = @StocktakeID
+      AND EXISTS (SELECT C.[ID] FROM [StocktakeLineCount] AS C WHERE C.[StocktakeLineID] = [StocktakeLine].[ID])
+END
+GO
+-- Picking: the batch bins of a product in a warehouse (a principal's, or any with -1) that hold stock, best
+-- first by PickRating (earliest use-by, then earliest receipt), with the bin's access rating (NumField1 of
+-- its access rating row), BarredFlag for inactive bins or stock held by a stocktake, the product's shelf
+-- life in days and the per cent of it left on the pick date.
+CREATE FUNCTION dbo.GetPickBins (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @SOHQty DECIMAL(18,6),
+    @PackageID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT BB.[ID], BB.[PrincipalID], BB.[ProductID], BB.[WarehouseID], BB.[BinLocationID], BB.[Serial_Batch], BB.[GradeID],
+           BB.[UseByDate], BB.[MfgDate], BB.[LastReceiptDate], BB.[SOHQty], BB.[ReservedQty],
+           ISNULL((SELECT MIN(B.[ID]) FROM [WMS_ProdWHBatch] AS B
+                   WHERE B.[PrincipalID] = BB.[PrincipalID] AND B.[ProductID] = BB.[ProductID] AND B.[WarehouseID] = BB.[WarehouseID]
+                     AND B.[Serial_Batch] = BB.[Serial_Batch] AND B.[GradeID] = BB.[GradeID]), 0) AS [ProdWHBatchID],
+           0 AS [PackageID],
+           CASE WHEN Bin.[Active] = 0 OR BB.[InStockTake] = 1 THEN 1 ELSE 0 END AS [BarredFlag],
+           0 - DATEDIFF(dd, @PickDate, ISNULL(BB.[UseByDate], ISNULL(BB.[LastReceiptDate], @PickDate))) AS [PickRating],
+           ISNULL(P_Access.[NumField1], 0) AS [AccessRating],
+           dbo.GetProductShelfLifeDays(BB.[ProductID]) AS [ProductShelfLifeInDays],
+           CASE WHEN BB.[UseByDate] IS NULL OR dbo.GetProductShelfLifeDays(BB.[ProductID]) = 0 THEN 0
+                ELSE CAST(ROUND(DATEDIFF(dd, @PickDate, BB.[UseByDate]) * 100.0 / dbo.GetProductShelfLifeDays(BB.[ProductID]), 0) AS INT) END AS [ShelfLifeRemainingPerc]
+    FROM [WMS_ProdWHBatchBin] AS BB
+    INNER JOIN [WMS_BinLocation] AS Bin ON Bin.[ID] = BB.[BinLocationID]
+    LEFT JOIN [Param] AS P_Access ON P_Access.[ID] = Bin.[AccessRatingID]
+    WHERE BB.[ProductID] = @ProductID AND BB.[WarehouseID] = @WarehouseID
+      AND (@PrincipalID = -1 OR BB.[PrincipalID] = @PrincipalID)
+      AND BB.[SOHQty] > 0
+)
+GO
+-- Storage charging: each day from the start to the end date, the stock of each product in each bin of a
+-- warehouse (a principal's, or all with 0) at the end of that day (its batch bins' stock less the stock
+-- transactions dated after it), where there was any; the receipt-date form charges a day only once the
+-- receipt it came from is older than the principal's free storage days. And the receipt dates that stock
+-- coming back (a reversed despatch) is put against: the batch's latest receipt, else today.
+CREATE FUNCTION dbo.GetStorageChargeDetail (@WarehouseID INT, @PrincipalID INT, @StartDate DATETIME, @EndDate DATETIME)
+RETURNS TABLE
+AS
+RETURN
+    WITH ChargeDays ([ChargeDate]) AS (
+        SELECT @StartDate
+        UNION ALL
+        SELECT DATEADD(dd, 1, [ChargeDate]) FROM ChargeDays WHERE DATEADD(dd, 1, [ChargeDate]) <= @EndDate
+    )
+    SELECT Stock.[PrincipalID], Stock.[ChargeDate], Stock.[ProductID], Stock.[BinLocationID], Stock.[MaxQty], 1 AS [ChargeFlag]
+    FROM (
+        SELECT BB.[PrincipalID], ChargeDays.[ChargeDate], BB.[ProductID], BB.[BinLocationID],
+               SUM(BB.[SOHQty]) - ISNULL((SELECT SUM(T.[Qty]) FROM [WMS_StockTransaction] AS T
+                                          WHERE T.[PrincipalID] = BB.[PrincipalID] AND T.[ProductID] = BB.[ProductID]
+                                            AND T.[WarehouseID] = @WarehouseID AND T.[BinLocationID] = BB.[BinLocationID]
+                                            AND T.[DocumentDate] >= DATEADD(dd, 1, ChargeDays.[ChargeDate])), 0) AS [MaxQty]
+        FROM ChargeDays
+        CROSS JOIN [WMS_ProdWHBatchBin] AS BB
+        WHERE BB.[WarehouseID] = @WarehouseID AND (@PrincipalID = 0 OR BB.[PrincipalID] = @PrincipalID)
+        GROUP BY BB.[PrincipalID], ChargeDays.[ChargeDate], BB.[ProductID], BB.[BinLocationID]
+    ) AS Stock
+    WHERE Stock.[MaxQty] > 0
+GO
+CREATE FUNCTION dbo.GetStorageChargeDetail_ReceiptDate (@WarehouseID INT, @PrincipalID INT, @StartDate DATETIME, @EndDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[ProductID], Detail.[BinLocationID], Detail.[MaxQty],
+           CASE WHEN EXISTS (SELECT R.[ID] FROM [WMS_ProdWHBatchBinReceipt] AS R
+                             INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                             WHERE BB.[PrincipalID] = Detail.[PrincipalID] AND BB.[ProductID] = Detail.[ProductID]
+                               AND BB.[WarehouseID] = @WarehouseID AND BB.[BinLocationID] = Detail.[BinLocationID]
+                               AND R.[SOHQty] > 0
+                               AND DATEADD(dd, ISNULL([WMS_Principal].[FreeStorageDays], 0), R.[ReceiptDate]) <= Detail.[ChargeDate])
+                  OR NOT EXISTS (SELECT R.[ID] FROM [WMS_ProdWHBatchBinReceipt] AS R
+                                 INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                                 WHERE BB.[PrincipalID] = Detail.[PrincipalID] AND BB.[ProductID] = Detail.[ProductID]
+                                   AND BB.[WarehouseID] = @WarehouseID AND BB.[BinLocationID] = Detail.[BinLocationID])
+                THEN 1 ELSE 0 END AS [ChargeFlag]
+    FROM dbo.GetStorageChargeDetail(@WarehouseID, @PrincipalID, @StartDate, @EndDate) AS Detail
+    LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Detail.[PrincipalID]
+)
+GO
+CREATE FUNCTION dbo.GetStockReceiptDates (@Qty DECIMAL(18,6), @ProductID INT, @WarehouseID INT, @SerialBatch NVARCHAR(50), @UseByDate DATETIME, @MfgDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT ISNULL((SELECT MAX(R.[ReceiptDate]) FROM [WMS_ProdWHBatchBinReceipt] AS R
+                   INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                   WHERE BB.[ProductID] = @ProductID AND BB.[WarehouseID] = @WarehouseID AND BB.[Serial_Batch] = ISNULL(@SerialBatch, '')
+                     AND (BB.[UseByDate] = @UseByDate OR (BB.[UseByDate] IS NULL AND @UseByDate IS NULL))
+                     AND (BB.[MfgDate] = @MfgDate OR (BB.[MfgDate] IS NULL AND @MfgDate IS NULL))), GETDATE()) AS [ReceiptDate],
+           @Qty AS [Quantity]
+)
+GO
+-- Cycle counts: the products of a warehouse (a principal's, or all with 0) holding stock and not in an
+-- active count, with their cycle count category (the product's, else the product warehouse's); and a
+-- product warehouse's category set from its despatches over the setup's months of analysis: the
+-- principal's active category with the most MinDespatches it reaches, else the setup's default.
+CREATE FUNCTION dbo.GetCycleCountProducts (@WarehouseID INT, @CountDate DATETIME, @PrincipalID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT PW.[ProductID], PW.[PrincipalID],
+           CASE WHEN [Product].[CycleCountCategoryID] > 0 THEN [Product].[CycleCountCategoryID] ELSE PW.[CycleCountCategoryID] END AS [CycleCountCategoryID]
+    FROM [WMS_ProdWH] AS PW
+    INNER JOIN [Product] ON [Product].[ID] = PW.[ProductID]
+    WHERE PW.[WarehouseID] = @WarehouseID AND (@PrincipalID = 0 OR PW.[PrincipalID] = @PrincipalID) AND PW.[SOHQty] > 0
+      AND NOT EXISTS (SELECT L.[ID] FROM [WMS_CycleCountLine] AS L
+                      INNER JOIN [WMS_CycleCountHeader] AS H ON H.[ID] = L.[CycleCountID]
+                      WHERE H.[WarehouseID] = @WarehouseID AND H.[Active] = 1 AND H.[CountDate] <= @CountDate
+                        AND L.[ProductID] = PW.[ProductID] AND L.[PrincipalID] = PW.[PrincipalID])
+)
+GO
+CREATE PROCEDURE dbo.UpdateProdWHCycleCountCategoryCustOrd @ProdWHID INT
+AS
+BEGIN
+    UPDATE [WMS_ProdWH] SET [CycleCountCategoryID] = ISNULL((
+        SELECT TOP 1 C.[ID] FROM [WMS_CycleCountCategory] AS C
+        WHERE C.[PrincipalID] = [WMS_ProdWH].[PrincipalID] AND C.[Active] = 1
+          AND C.[MinDespatches] <= (SELECT COUNT(*) FROM [CustomerOrderLine] AS COL
+                                    INNER JOIN [CustomerOrder] AS CO ON CO.[ID] = COL.[CustomerOrderID]
+                                    WHERE COL.[ProductID] = [WMS_ProdWH].[ProductID] AND CO.[WarehouseID] = [WMS_ProdWH].[WarehouseID]
+                                      AND COL.[QtyShipped] > 0
+                                      AND CO.[DespatchDate] >= DATEADD(mm, 0 - ISNULL((SELECT TOP 1 [NumMonthsAnalysis] FROM [WMS_CycleCountSetup] ORDER BY [ID]), 12), GETDATE()))
+        ORDER BY C.[MinDespatches] DESC), ISNULL((SELECT TOP 1 [DefaultCategoryID] FROM [WMS_CycleCountSetup] ORDER BY [ID]), 0))
+    WHERE [ID] = @ProdWHID
+END
+GO
+-- The records storage statuses: a record's current status (NumField1 and Code hold eRMS_RecordCurStatus) and
+-- its active status (eRMS_RecordActStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '1', 'Receipted', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '2', 'Put away', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '3', 'In storage', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '4', 'Picking', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '5', 'Picked', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '6', 'Signed out', 6)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '7', 'Transfer', 7)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '8', 'Movement', 8)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_ACTIVESTATUS', '1', 'Open', 1)
+GO
+-- A reservation's status (NumField1 holds eRMS_ReservationStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '1', 'Active', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '2', 'Signed out', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '3', 'Cancelled', 3)
+GO
 -- The stock order statuses (NumField1 and Value hold StockOrderStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'ENT', 'Entered', 1, '1')
 GO
@@ -8182,6 +8539,20 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
  LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderPrePlanning].[BinLocationID]
  LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
  WHERE [StockOrderLine].[StockOrderID] = %StockOrderID%', '[StockOrderPrePlanning].[ID]', 'Stock order pre-planned bins')
+GO
+-- The alternate batch print (STOCK_DIRECT_RECEIPT default SO_USE_ALTBATCH): an order's batch details summed
+-- per line, batch, dates, grade and bin, so a batch received on several packages prints once a bin.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdStockOrderBatches_Print',
+'SELECT MIN([StockOrderBatchDetail].[ID]) AS [ID], [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch],
+ [StockOrderBatchDetail].[UseByDate], [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID],
+ SUM([StockOrderBatchDetail].[QtyOrdered]) AS [QtyOrdered], SUM([StockOrderBatchDetail].[QtyReceived]) AS [QtyReceived],
+ ISNULL([GradeParam].[Code], '''') AS [GradeCode], ISNULL([WMS_BinLocation].[Code], '''') AS [BinLocationCode]
+ FROM [StockOrderBatchDetail]
+ LEFT JOIN [Param] AS [GradeParam] ON [GradeParam].[ID] = [StockOrderBatchDetail].[GradeID]
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderBatchDetail].[BinLocationID]
+ WHERE [StockOrderBatchDetail].[StockOrderID] = %StockOrderID%
+ GROUP BY [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch], [StockOrderBatchDetail].[UseByDate],
+ [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID], [GradeParam].[Code], [WMS_BinLocation].[Code]', 'MIN([StockOrderBatchDetail].[ID])', 'Stock order batch details to print')
 GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
@@ -10263,29 +10634,8 @@ BEGIN
            ISNULL((SELECT TOP 1 [Depths] FROM [Joined] ORDER BY [N] DESC), '') AS [Depths]
 END
 GO
--- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
--- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
-CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
-RETURNS DECIMAL(18,6)
-AS
-BEGIN
-    RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
-                   WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
-                   ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
-END
-GO
 -- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
 -- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
--- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
-CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
-RETURNS DECIMAL(18,6)
-AS
-BEGIN
-    RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
-                               WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
-                               ORDER BY [Active] DESC, [ID]), 1)
-END
-GO
 -- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
 -- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
 -- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
@@ -10433,79 +10783,6 @@ END
 GO
 -- Products (shared with warehouse): a product's shelf life in days, its ShelfLifeInterval counted in the INTERVAL row's unit
 -- (NumField1 an EnumIntervalType: day 1, week 7, month 30, year 365 days); 0 when it has none.
-CREATE FUNCTION [dbo].[GetProductShelfLifeDays] (@ProductID INT)
-RETURNS INT
-AS
-BEGIN
-    DECLARE @Days INT
-    SELECT @Days = Product.ShelfLifeInterval * CASE P_Interval.NumField1 WHEN 1 THEN 1 WHEN 2 THEN 7 WHEN 3 THEN 30 WHEN 4 THEN 365 ELSE 0 END
-    FROM Product
-    LEFT JOIN Param AS P_Interval ON P_Interval.ID = Product.ShelfLifeIntervalID
-    WHERE Product.ID = @ProductID
-    RETURN ISNULL(@Days, 0)
-END
-GO
--- Pick bins (shared with warehouse): the stock of a product in a warehouse that a pick on @PickDate may take, one row a bin
--- batch (ID the WMS_ProdWHBatchBin row): its loose stock with PackageID 0, and each undespatched package in the bin with its
--- own PackageID and quantity; rows with no stock are left out. @PrincipalID -1 takes every principal's stock, @SerialBatchID 0
--- every batch. BarredFlag and AccessRating come from the bin's access rating (BIN_ACCESS: FlagField1, NumField1); PickRating
--- puts pick faces first, then stock that covers @Quantity alone. ShelfLifeRemainingPerc is the use-by date's share of the
--- product's shelf life left on @PickDate, worked out when asked (@CalcShelfLifePerc 1) or when @MinShelfLifePerc keeps
--- out stock below it (stock with no use-by date or no shelf life stays).
-CREATE FUNCTION [dbo].[GetPickBins] (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @Quantity DECIMAL(18,6),
-    @SerialBatchID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
-RETURNS TABLE
-AS
-RETURN (
-    SELECT Stock.ID, Stock.ProductID, Stock.PrincipalID, Stock.WarehouseID, Stock.BinLocationID, Stock.PackageID, Stock.PalletNo,
-        Stock.Serial_Batch, Stock.GradeID, Stock.SOHQty, Stock.ReservedQty, Stock.UseByDate, Stock.MfgDate, Stock.LastReceiptDate,
-        Stock.ProdWHBatchID, Stock.BarredFlag, Stock.AccessRating,
-        Stock.PickfaceFlag * 2 + CASE WHEN Stock.SOHQty - Stock.ReservedQty >= @Quantity THEN 1 ELSE 0 END AS PickRating,
-        Stock.ProductShelfLifeInDays,
-        CASE WHEN (@CalcShelfLifePerc = 1 OR @MinShelfLifePerc > 0) AND Stock.UseByDate IS NOT NULL AND Stock.ProductShelfLifeInDays > 0
-             THEN CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) ELSE 0 END AS ShelfLifeRemainingPerc
-    FROM (
-        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
-            0 AS PackageID, '' AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
-            BatchBin.SOHQty - ISNULL((SELECT SUM(WMS_PackageLine.Quantity) FROM WMS_PackageLine
-                INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID
-                WHERE WMS_Package.IsDespatched = 0 AND WMS_Package.WarehouseID = BatchBin.WarehouseID
-                AND WMS_Package.BinLocationID = BatchBin.BinLocationID AND WMS_PackageLine.ProductID = BatchBin.ProductID
-                AND ISNULL(WMS_PackageLine.SerialBatch, '') = BatchBin.Serial_Batch AND WMS_PackageLine.GradeID = BatchBin.GradeID), 0) AS SOHQty,
-            BatchBin.ReservedQty, BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
-            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
-                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
-                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
-            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
-            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
-        FROM WMS_ProdWHBatchBin AS BatchBin
-        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
-        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
-        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
-        UNION ALL
-        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
-            WMS_Package.ID AS PackageID, ISNULL(WMS_Package.PalletNo, '') AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
-            WMS_PackageLine.Quantity AS SOHQty, CASE WHEN WMS_Package.IsReserved = 1 THEN WMS_PackageLine.Quantity ELSE 0 END AS ReservedQty,
-            BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
-            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
-                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
-                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
-            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
-            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
-        FROM WMS_PackageLine
-        INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID AND WMS_Package.IsDespatched = 0
-        INNER JOIN WMS_ProdWHBatchBin AS BatchBin ON BatchBin.WarehouseID = WMS_Package.WarehouseID AND BatchBin.BinLocationID = WMS_Package.BinLocationID
-            AND BatchBin.ProductID = WMS_PackageLine.ProductID AND BatchBin.Serial_Batch = ISNULL(WMS_PackageLine.SerialBatch, '') AND BatchBin.GradeID = WMS_PackageLine.GradeID
-        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
-        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
-        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
-    ) AS Stock
-    WHERE Stock.SOHQty <> 0
-    AND (@SerialBatchID = 0 OR Stock.ProdWHBatchID = @SerialBatchID)
-    AND (@MinShelfLifePerc = 0 OR Stock.UseByDate IS NULL OR Stock.ProductShelfLifeInDays = 0
-         OR CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) >= @MinShelfLifePerc)
-)
-GO
 -- Sales orders: prices each line of an order again from its quantity (shipped with @UseShippedQty 1, else ordered), unit price,
 -- discount and tax rate, as clsSalesOrder.CalculateOrderLine does, and sums the lines and extra charges into the order's totals.
 CREATE PROCEDURE [dbo].[PDA_UpdateSalesOrderPriceDetails] @SalesOrderID INT, @UseShippedQty INT = 1
@@ -11858,9 +12135,10 @@ CREATE TABLE [DataMapDesignLayout] (
     [Value] NVARCHAR(255) NULL
 )
 GO
--- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name.
+-- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name; a row's ID is its
+-- UN number, which the insert writes.
 CREATE TABLE [DG_UNIDInfo] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ID] INT NOT NULL PRIMARY KEY,
     [UNIDText] NVARCHAR(MAX) NULL,
     [DGClassID] INT NOT NULL DEFAULT 0,
     [DGClassText] NVARCHAR(MAX) NULL,
@@ -12682,5 +12960,100 @@ BEGIN
     SELECT @EmailLogHeaderID = [HeaderID] FROM [EmailLogLines] WHERE [ID] = @EmailLogLineID
     EXEC [dbo].[UpdateEmailLogHeaderStatus] @EmailLogHeaderID
 END
+GO
+-- Client preferences' saved defaults (frmClientPrefValuesListing runs it as it opens): a default taken from a
+-- parameter list (the CLIENT_PREFERENCES_FIELDS row's TextField1, no reference table in NumField2) gets that
+-- parameter's code and description again; one whose parameter is gone keeps its ID with no code, which the
+-- listing's "invalid entries only" shows.
+CREATE PROCEDURE [dbo].[PopulateClientPrefDefaultDesc]
+AS
+BEGIN
+    UPDATE [ClientPreferences]
+    SET [DefaultCode] = (SELECT [D].[Code] FROM [Param] [D] INNER JOIN [Param] [F] ON [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName]
+                         WHERE [D].[ID] = [ClientPreferences].[DefaultID] AND [D].[Param] = [F].[TextField1]),
+        [DefaultDesc] = (SELECT [D].[Description] FROM [Param] [D] INNER JOIN [Param] [F] ON [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName]
+                         WHERE [D].[ID] = [ClientPreferences].[DefaultID] AND [D].[Param] = [F].[TextField1])
+    WHERE [DefaultID] > 0
+      AND EXISTS (SELECT 1 FROM [Param] [F] WHERE [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName] AND ISNULL([F].[NumField2], 0) = 0)
+END
+GO
+-- The listings of client preferences: each field's saved default (frmClientPrefValuesListing, which narrows
+-- it by DefaultID and DefaultCode), and the preference groups (frmClientPreferencesListing, whose Edit opens
+-- the group from its first column, ID, and its Description).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('frmClientPrefValuesListing',
+    'SELECT CP.[ID], ISNULL(GRP.[Description], '''') AS [GroupName], CP.[FieldName], ISNULL(P.[Description], '''') AS [Description], ISNULL(P.[TextField1], '''') AS [ParamName], CP.[DefaultID], CP.[DefaultCode], CP.[DefaultDesc], CP.[Hide], CP.[Mandatory], CP.[LastUpdated] FROM [ClientPreferences] CP LEFT JOIN [Param] P ON P.[Param] = ''CLIENT_PREFERENCES_FIELDS'' AND P.[Code] = CP.[FieldName] LEFT JOIN [Param] GRP ON GRP.[Param] = ''CLIENT_PREFERENCES_GROUPNAME'' AND GRP.[ID] = CP.[GroupNameID]',
+    '[GroupName], [Description]', 'Client preference values')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault]) VALUES
+    ('frmClientPrefValuesListing', 'ID', 'ID', 0, 0, 0),
+    ('frmClientPrefValuesListing', 'GroupName', 'Group', 1, 120, 0),
+    ('frmClientPrefValuesListing', 'Description', 'Preference', 2, 200, 1),
+    ('frmClientPrefValuesListing', 'DefaultID', 'Default ID', 3, 70, 0),
+    ('frmClientPrefValuesListing', 'DefaultCode', 'Default Code', 4, 100, 0),
+    ('frmClientPrefValuesListing', 'DefaultDesc', 'Default Description', 5, 200, 0)
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('frmClientPreferencesListing',
+    'SELECT GRP.[ID], GRP.[Code], GRP.[Description], (SELECT COUNT(*) FROM [Param] P WHERE P.[Param] = ''CLIENT_PREFERENCES_FIELDS'' AND P.[NumField1] = GRP.[ID] AND P.[Active] = 1) AS [Fields] FROM [Param] GRP WHERE GRP.[Param] = ''CLIENT_PREFERENCES_GROUPNAME''',
+    '[Description]', 'Client preferences')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault]) VALUES
+    ('frmClientPreferencesListing', 'ID', 'ID', 0, 0, 0),
+    ('frmClientPreferencesListing', 'Code', 'Code', 1, 120, 1),
+    ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
+    ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
+GO
+-- Where an import template's column goes straight into a pricing table (clsImport: a template field's NumField9,
+-- and NumField8 for quantity break pricing codes, name one of these by ID; CreateTemplateFromPricingCode finds
+-- them by Code): TextField1 the table, TextField2 the field, NumField1 the enumDataType (1 text, 2 date, 3 number).
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [NumField1]) VALUES
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.EffectiveDate', 'Effective date', 'PricingEffectiveDate', 'EffectiveDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.EndDate', 'End date', 'PricingEffectiveDate', 'EndDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.ReviewDate', 'Review date', 'PricingEffectiveDate', 'ReviewDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MaximumQtyType', 'Maximum quantity type', 'PricingEffectiveDate', 'MaximumQtyTypeEnum', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MaximumQty', 'Maximum quantity', 'PricingEffectiveDate', 'MaximumQty', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MinimumValue', 'Minimum value', 'PricingEffectiveDate', 'MinimumValue', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.FixedValue', 'Fixed value', 'PricingEffectiveDate', 'FixedValue', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.QtyFrom', 'Quantity from', 'PricingQuantityBreak', 'QtyFrom', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.QtyTo', 'Quantity to', 'PricingQuantityBreak', 'QtyTo', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.ValuePerUnit', 'Value per unit', 'PricingQuantityBreak', 'ValuePerUnit', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.FixedValue', 'Fixed value (quantity break)', 'PricingQuantityBreak', 'FixedValue', 3)
+GO
+-- More mail-merge statements, one for each kind of document the e-mail builders merge (clsEmailTemplate.GetEmailTemplate):
+-- a support note (new, overdue and closed share it) with its customer and the user it is allocated to; a data
+-- wizard report and form; the task schedule that sends customer order import exceptions; and a rejected customer
+-- order's e-mail line (RefID the customer, NumField1 the product, TextField1 to 3 the order reference, customer
+-- reference and file), which the run filters on EmailLogLines.ID.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_SUPPORT_NOTES',
+    'SELECT * FROM (SELECT SN.[ID], SN.[TxnNo], SN.[TxnDate], SN.[Contact], SN.[ReportedBy], SN.[CustReference], SN.[NoteDescription], SN.[Detail], SN.[FixDetail], SN.[EstCompDate], SN.[CompletedDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ISNULL(U.[Name], '''') AS [AllocatedTo] FROM [Support_Notes] SN LEFT JOIN [Debtor] D ON D.[ID] = SN.[DebtorID] LEFT JOIN [User] U ON U.[ID] = SN.[AllocatedToID]) AS [Support_Notes]',
+    'Support note mail merge'),
+    ('MAILMERGE_DATAWIZARD_REPORT',
+    'SELECT * FROM (SELECT R.[ID], R.[Name], R.[Description], R.[ExportFileName], R.[ExportFilePath], R.[LastUpdated] FROM [DWZ_Report] R) AS [DWZ_Report]',
+    'Data wizard report mail merge'),
+    ('MAILMERGE_DATAWIZARD_FORM',
+    'SELECT * FROM (SELECT F.[ID], F.[Code], F.[Name], F.[Description], F.[DateUpdated] FROM [DWZ_Form] F) AS [DWZ_Form]',
+    'Data wizard form mail merge'),
+    ('MAILMERGE_CO_IMPORT_EXCEPTIONS',
+    'SELECT * FROM (SELECT T.[ID], T.[ScheduleName], T.[Description], T.[LastUpdated] FROM [TaskSchedule] T) AS [TaskSchedule]',
+    'Customer order import exceptions mail merge'),
+    ('MAILMERGE_REJECTED_CUSTOMER_ORDER',
+    'SELECT EmailLogLines.[ID], EmailLogLines.[TextField1] AS [OrderReference], EmailLogLines.[TextField2] AS [CustomerReference], EmailLogLines.[TextField3] AS [FileName], ISNULL(Debtor.[DebtorNo], '''') AS [DebtorCode], ISNULL(Debtor.[DebtorName], '''') AS [DebtorName], ISNULL(Product.[Code], '''') AS [ProductCode], ISNULL(Product.[LongDescription], '''') AS [ProductDesc] FROM [EmailLogLines] LEFT JOIN [Debtor] ON Debtor.[ID] = EmailLogLines.[RefID] LEFT JOIN [Product] ON Product.[ID] = EmailLogLines.[NumField1]',
+    'Rejected customer order mail merge')
+GO
+-- The finance, purchasing and transport documents' mail merges: an invoice or credit note (the run fills the
+-- customer's %DebtorID%, default phone and fax, and the company fields, and filters on [fms_invoiceheader].[ID]),
+-- a customer's statement (filtered on [Debtor].[ID]), a purchase order, and a consignment (%ConsignmentID% filled,
+-- filtered on [TMS_Consignment].[ID]).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_INVOICE',
+    'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[SubTotal], [fms_invoiceheader].[TotalTax], [fms_invoiceheader].[TotalAmount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%Get_Default_Telephone_Nbr%'' AS [DebtorTelephone], ''%Get_Default_Fax_Nbr%'' AS [DebtorFax], ''%CompanyName%'' AS [CompanyName], ''%SystemAuthorName%'' AS [AuthorName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
+    'Invoice mail merge'),
+    ('MAILMERGE_DEBTOR_STATEMENT',
+    'SELECT [Debtor].[ID], [Debtor].[DebtorNo], [Debtor].[DebtorName], [Debtor].[CurrentBalance], ''%Get_Default_Telephone_Nbr%'' AS [DebtorTelephone], ''%CompanyName%'' AS [CompanyName], ''%SystemAuthorName%'' AS [AuthorName] FROM [Debtor]',
+    'Customer statement mail merge'),
+    ('MAILMERGE_PURCHASE_ORDER',
+    'SELECT * FROM (SELECT PO.[ID], PO.[OrderNo], PO.[OrderDate], PO.[DateWanted], PO.[Reference], PO.[SupplierName], PO.[SupplierContact], PO.[ReceiverName], PO.[TotalAmount], ISNULL(U.[Name], '''') AS [EnteredBy] FROM [PurchaseOrder] PO LEFT JOIN [User] U ON U.[ID] = PO.[EnteredByID]) AS [PurchaseOrder]',
+    'Purchase order mail merge'),
+    ('MAILMERGE_CONSIGNMENT',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[Consignment_Date], C.[CustomerReference], C.[SenderName], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
+    'Consignment mail merge')
 GO
 -- ==== End of the schema ====

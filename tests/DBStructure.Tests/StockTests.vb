@@ -1,4 +1,4 @@
-''' <summary>Stock jobs on the stand-in database: regrades and re-order runs.</summary>
+''' <summary>Stock jobs on the stand-in database: regrades, re-order runs, revaluations and their distribution rows, storage charges and a stock order's charges.</summary>
 Public Class StockTests
 
     ''' <summary>A warehouse with bin A-01 holding 10 of an ungraded product counted in each. Returns {warehouse, bin, product, batch bin}.</summary>
@@ -104,6 +104,51 @@ Public Class StockTests
     End Sub
 
     <Fact>
+    Public Sub ARevaluationCostedAgainByItsOrderAwaitsDistributionAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty], [Active]) VALUES (7, 1, 20, 1)"))
+        Assert.True(clsWMS_StockRevaluation.InsertStockRevaluationForAllWarehouses(New cls_WMS_StockRevaluation With {.ProductID = 7, .PrevCostPrice = 2, .NewCostPrice = 2.5, .UpdatedDate = Today, .PurchaseOrderID = 15}, typConnection))
+        Dim lRevaluationID As Long = clsWMS_StockRevaluation.GetWMS_StockRevaluationList(" WHERE [WMS_StockRevaluation].[ProductID] = 7", typConnection, True).Single().ID
+        ' The revaluation has been distributed once.
+        Assert.True(clsStockDistribution.InsertWMS_StockDistribution(New cls_WMS_StockDistribution With {.ProductID = 7, .DocumentType = eStockDistributionType.StockRevaluation, .DocumentID = lRevaluationID,
+            .DocumentDate = Today, .DistributedAmount = 10, .NeedsRedistributionFlag = DBConnector.YesNoType.No}, typConnection))
+        Assert.False(clsWMS_StockRevaluation.GetWMS_StockRevaluationList(" WHERE [WMS_StockRevaluation].[ProductID] = 7", typConnection, True).Single()._NeedsDistribution)
+
+        typConnection.dbcConnector.BeginTransaction()
+        Assert.True(clsPurchaseOrderLine.SaveStockRevaluations(7, New cls_PurchaseOrder With {.ID = 15, .WarehouseID = 3, .ReceiptDate = Today}, 2, 2.75D, False, False, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Dim typRead As cls_WMS_StockRevaluation = clsWMS_StockRevaluation.GetWMS_StockRevaluationList(" WHERE [WMS_StockRevaluation].[ProductID] = 7", typConnection, True).Single()
+        Assert.Equal(2.75, typRead.NewCostPrice)
+        Assert.True(typRead._NeedsDistribution)
+        Assert.Equal(0.0, clsStockDistribution.GetWMS_StockDistribution(" WHERE [DocumentID] = " & lRevaluationID, typConnection).DistributedAmount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoicesDistributionSavedAsDistributedClearsTheStockTakingRowsOfItsDocument()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each typRow As cls_WMS_StockDistribution In {New cls_WMS_StockDistribution With {.DocumentType = eStockDistributionType.PurchaseOrderInvoiced, .DocumentID = 42},
+                                                         New cls_WMS_StockDistribution With {.DocumentType = eStockDistributionType.StockTaking, .DocumentID = 42},
+                                                         New cls_WMS_StockDistribution With {.DocumentType = eStockDistributionType.StockTaking, .DocumentID = 43}}
+            typRow.ProductID = 7
+            typRow.DocumentDate = Today
+            typRow.NeedsRedistributionFlag = DBConnector.YesNoType.Yes
+            Assert.True(clsStockDistribution.SaveWMS_StockDistribution(typRow, typConnection))
+        Next
+        Dim typInvoiceRow As cls_WMS_StockDistribution = clsStockDistribution.GetWMS_StockDistribution(" WHERE [DocumentType] = " & eStockDistributionType.PurchaseOrderInvoiced, typConnection)
+        typInvoiceRow.DistributedAmount = 30
+        typInvoiceRow.NeedsRedistributionFlag = DBConnector.YesNoType.No
+
+        Assert.True(clsStockDistribution.SaveWMS_StockDistribution(typInvoiceRow, typConnection))
+
+        Assert.Equal(0, clsStockDistribution.GetWMS_StockDistribution(" WHERE [DocumentType] = " & eStockDistributionType.StockTaking & " AND [DocumentID] = 42", typConnection).NeedsRedistributionFlag)
+        Assert.Equal(1, clsStockDistribution.GetWMS_StockDistribution(" WHERE [DocumentType] = " & eStockDistributionType.StockTaking & " AND [DocumentID] = 43", typConnection).NeedsRedistributionFlag)
+        Assert.Equal(30.0, clsStockDistribution.GetWMS_StockDistribution(typInvoiceRow.ID, typConnection).DistributedAmount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AStorageChargeIsNumberedKeepsItsDaysAndSummaryAndSetsThePrincipalsLastChargeDate()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "STORAGE_CHARGE", "WMS_StorageCharge", "StorageChargeNo", "STC")
@@ -153,6 +198,88 @@ Public Class StockTests
         Assert.Equal(10D, CDec(rowSummary("ChargeQuantity")))
         Assert.Equal(lOrderID, CLng(typConnection.dbcConnector.GetDataSet("SELECT [DocumentID] FROM [WMS_ConsolChargeDoc] WHERE [ConsolChargeID] = " & typCharge.ID).Tables(0).Rows(0)(0)))
         Assert.Equal(lFinStatus(3), CLng(typConnection.dbcConnector.GetDataSet("SELECT [FinancialStatusID] FROM [StockOrder] WHERE [ID] = " & lOrderID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StorageChargeDaysTakeEachDaysClosingStockInEachBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_StockTransaction] ([ProductID], [WarehouseID], [BinLocationID], [Qty], [DocumentDate]) VALUES (@ProductID, @WarehouseID, @BinID, 4, @Date)",
+                                                       New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}, {"@Date", New Date(2024, 3, 2)}}))
+
+        Dim dvDays As DataView = clsStorageChargeDetail.GenerateStorageChargeDetail_PerDay(0, lIDs(0), New Date(2024, 3, 1), New Date(2024, 3, 3), False, typConnection)
+
+        Assert.Equal({6D, 10D, 10D}, dvDays.Cast(Of DataRowView).Select(Function(r) CDec(r("Qty"))).ToArray())
+        Assert.Equal(New Date(2024, 3, 1), CDate(dvDays(0)("ChargeDate")).Date)
+        Assert.Equal("A-01", dvDays(0)("BinLocationCode").ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StockWithinThePrincipalsFreeStorageDaysIsNotCharged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([FreeStorageDays]) VALUES (2)"))
+            Dim colStock As New Hashtable From {{"@PrincipalID", .Identity}, {"@BatchBinID", lIDs(3)}, {"@Received", New Date(2024, 3, 1)}}
+            Assert.True(.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [PrincipalID] = @PrincipalID", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBinReceipt] ([ProdWHBatchBinID], [ReceiptDate], [SOHQty]) VALUES (@BatchBinID, @Received, 10)", colStock))
+        End With
+
+        Dim dvDays As DataView = clsStorageChargeDetail.GenerateStorageChargeDetail_PerDay(0, lIDs(0), New Date(2024, 3, 1), New Date(2024, 3, 4), True, typConnection)
+
+        Assert.Equal({0, 0, 1, 1}, dvDays.Cast(Of DataRowView).Select(Function(r) CInt(r("ChargeFlag"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrderKeepsItsExtraChargesAndItsImportExceptionsUntilCleared()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today, .StockOrderLines = {}}
+        typOrder.StockOrderExtraCharges = {New cls_StockOrderExtraCharges With {.ChargeID = 4, .ChargeQuantity = 2, .ChargeRate = 15, .ChargeTotal = 30, .Comment = "Unloading"}}
+        typOrder.StockOrderImportExceptions.Add(New cls_StockOrderImportException With {.RawDataLine = "APPLE,x", .ErrorMessage = "Bad quantity", .FileName = "in.csv", .LogWhen = Today})
+
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+
+        Dim rowCharge As DataRow = clsStockOrderExtraCharges.GetStockOrderExtraCharges(typOrder.ID, typConnection).Tables(0).Rows.Cast(Of DataRow)().Single()
+        Assert.Equal("Unloading", rowCharge("Comment").ToString())
+        Assert.Equal(30D, CDec(rowCharge("ChargeTotal")))
+        Assert.True(clsStockOrderImportException.IsExistExceptions(typOrder.ID, typConnection))
+        Assert.Equal("Bad quantity", clsStockOrderImportException.GetStockOrderImportException(" WHERE [StockOrderID] = " & typOrder.ID, typConnection).ErrorMessage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStorageChargeIsLinkedToEachServiceChargeItCovers()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstLinks As New List(Of cls_WMS_StorageCharge_ServiceCharge) From {
+            New cls_WMS_StorageCharge_ServiceCharge With {.ServiceChargeID = 11}, New cls_WMS_StorageCharge_ServiceCharge With {.ServiceChargeID = 12}}
+
+        Assert.True(clsWMS_StorageCharge_ServiceCharge.SaveStorageCharge_ServiceCharge(5, lstLinks, typConnection))
+
+        Assert.Equal(5L, clsWMS_StorageCharge_ServiceCharge.GetWMS_StorageCharge_ServiceCharge(" WHERE [ServiceChargeID] = 12", typConnection).StorageChargeID)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_StorageCharge_ServiceCharge] WHERE [StorageChargeID] = 5").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductWarehousesMinimumMaximumAndActiveFlagAreUpdatedFromTheList()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        Dim typProdWH As cls_WMS_ProdWH = clsProductWarehouse.GetWMS_ProdWH(typConnection, " WHERE [WMS_ProdWH].[ProductID] = " & lIDs(2), True)
+        typProdWH.MinStockLevel = 4
+        typProdWH.MaxStockLevel = 40
+        typProdWH.Active = 0
+
+        Assert.True(clsProductWarehouse.UpdateMinMaxList(New List(Of cls_WMS_ProdWH) From {typProdWH}, typConnection))
+
+        Dim typRead As cls_WMS_ProdWH = clsProductWarehouse.GetWMS_ProdWH(typConnection, typProdWH.ID, True)
+        Assert.Equal(4D, CDec(typRead.MinStockLevel))
+        Assert.Equal(40D, CDec(typRead.MaxStockLevel))
+        Assert.False(clsProductWarehouse.IsActiveProductWarehouse(lIDs(0), 0, lIDs(2), typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

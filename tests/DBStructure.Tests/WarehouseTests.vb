@@ -148,7 +148,7 @@ Public Class WarehouseTests
     End Sub
 
     ''' <summary>A warehouse with bins A-01 and B-01, a product counted in each (ProdAltUOM row with ConversionQty 1) and 10 of it in A-01. Returns {warehouse, bin A, bin B, product, unit row}.</summary>
-    Private Shared Function SeedTenInBinA(typConnection As clsConnectionVars) As Long()
+    Friend Shared Function SeedTenInBinA(typConnection As clsConnectionVars) As Long()
         Dim lIDs(4) As Long
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH4', 'Fourth warehouse')"))
@@ -244,7 +244,7 @@ Public Class WarehouseTests
     End Sub
 
     ''' <summary>A package of the 10 in bin A with package number PAL0001, saved for receipt 12.</summary>
-    Private Shared Function SavePackageOfTheTenInBinA(typConnection As clsConnectionVars, lIDs() As Long) As cls_WMS_Package
+    Friend Shared Function SavePackageOfTheTenInBinA(typConnection As clsConnectionVars, lIDs() As Long) As cls_WMS_Package
         Dim typNumber As New cls_WMS_PackageNumber With {.PackageNumber = "PAL0001", .BarCode = "00093000000001", .StatusID = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection))}
         Assert.True(clsPackageNumber.InsertWMS_PackageNumber(typNumber, typConnection))
         Dim typPackage As New cls_WMS_Package With {.PalletNo = "PAL0001", .Barcode = "00093000000001", .PackageNumberID = typNumber.ID, .WarehouseID = lIDs(0),
@@ -329,6 +329,54 @@ Public Class WarehouseTests
         Assert.Equal(6D, BinStock(typConnection, lIDs(2)))
         Assert.Equal(16D, clsStockAdjustment.GetProductSOHQty(0, lIDs(3), lIDs(0), typConnection))
         Assert.Equal(6.0, clsStockOrder.GetStockOrder(typOrder.ID, typConnection).StockOrderLines(0).SOHQtyReceived)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheAlternateBatchPrintSumsABatchReceivedTwiceIntoTheSameBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
+        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Dim typReceipt As cls_StockOrder = clsStockOrder.GetStockOrder(typOrder.ID, typConnection)
+        typReceipt._IsReceipt = True
+        typReceipt.ReceiptDate = Today
+        typReceipt.StatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
+        With typReceipt.StockOrderLines(0)
+            .QtyReceived = 6
+            .BatchDetailLines.Add(New cls_StockOrderBatchDetail With {.QtyOrdered = 4, .QtyReceived = 4, .SerialBatch = "B1", .BinLocationID = lIDs(2)})
+            .BatchDetailLines.Add(New cls_StockOrderBatchDetail With {.QtyOrdered = 2, .QtyReceived = 2, .SerialBatch = "B1", .BinLocationID = lIDs(2)})
+        End With
+        Assert.True(clsStockOrder.UpdateStockOrder(typReceipt, False, typConnection))
+
+        Dim dtvPrint As DataView = clsStockOrderBatchDetail.GetStockorderBatchDetails(typOrder.ID, typConnection, "grdStockOrderBatches_Print")
+
+        Assert.Equal(2, clsStockOrderBatchDetail.GetStockorderBatchDetails(typOrder.ID, typConnection).Count)
+        Assert.Equal(1, dtvPrint.Count)
+        Assert.Equal(6D, CDec(dtvPrint(0)("QtyReceived")))
+        Assert.Equal("B-01", dtvPrint(0)("BinLocationCode").ToString())
+        Assert.Equal(typReceipt.StockOrderLines(0).ID, CLng(dtvPrint(0)("StockOrderLineID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnOrderLinesReceiptLabelsAreCountedInItsStorageUnitsWithNoAllergens()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
+        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
+
+        Dim dtsLabels As DataSet = clsStockOrderReceiptLabels.GetReceiptLabelCountData(typOrder.ID, 0, lReceiptedID, 1, 0, typConnection)
+
+        Dim rowLabel As DataRow = dtsLabels.Tables(0).Rows.Cast(Of DataRow)().Single()
+        Assert.Equal(6D, CDec(rowLabel("NoLabels")))
+        Assert.Equal("NUT", rowLabel("ProductCode").ToString())
+        Assert.Equal("", rowLabel("Allergens").ToString())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
