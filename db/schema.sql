@@ -5371,6 +5371,69 @@ BEGIN
       AND NOT EXISTS (SELECT 1 FROM [SenderReceiver] WHERE [SenderReceiver].[Code] = [Debtor].[DebtorNo])
 END
 GO
+-- dbo.GetManifestConsignmentCost: one row for each consignment on a manifest (its lines) or holding a cost row for it
+-- (TMS_ManifestConsignmentCost), for the manifest cost and revenue analysis: the cost row (ID, Cost, Override; 0 when
+-- none, and Valid its manifest), Status ADDED (on the manifest, no cost row yet), EXISTS (both) or REMOVED (cost row,
+-- no longer on the manifest), the manifest's SubcontractorCost and number, the consignment's revenue before tax
+-- (SubTotal and ExtraCharges) and TotalCostWeight (ConsignmentChargeWeight), both 0 once it is off the manifest, so that
+-- it takes no share there, its TotalWeight and cost (TMS_ConsignmentCost),
+-- and of the items on this manifest: whether they are all of the consignment's (a consignment line, CNItemLineID 0,
+-- carries them all) and their share of their consignment lines' CostWeight by items.
+CREATE FUNCTION [dbo].[GetManifestConsignmentCost] ()
+RETURNS TABLE
+AS
+RETURN (
+    SELECT ISNULL([MCC].[ID], 0) AS [ID], [Pairs].[ManifestID], [Pairs].[ConsignmentID]
+         , ISNULL([MCC].[Cost], 0) AS [Cost], ISNULL([MCC].[Override], 0) AS [Override]
+         , [TMS_Manifest].[SubcontractorCost], [TMS_Manifest].[ManifestNumber]
+         , CASE WHEN [Lines].[ConsignmentID] IS NULL THEN 0 ELSE [TMS_Consignment].[SubTotal] + [TMS_Consignment].[ExtraCharges] END AS [ConsignmentRevenue]
+         , CASE WHEN [Lines].[ConsignmentID] IS NULL THEN 0 ELSE [TMS_Consignment].[TotalCostWeight] END AS [ConsignmentChargeWeight]
+         , [TMS_Consignment].[TotalWeight] AS [ConsignmentWeight]
+         , ISNULL([TMS_ConsignmentCost].[TotalCost], 0) AS [ConsignmentTotalCosts]
+         , ISNULL([MCC].[ManifestID], 0) AS [Valid]
+         , CASE WHEN [MCC].[ID] IS NULL THEN 'ADDED' WHEN [Lines].[ConsignmentID] IS NULL THEN 'REMOVED' ELSE 'EXISTS' END AS [Status]
+         , CASE WHEN [Lines].[WholeConsignment] = 1
+                  OR [Lines].[ItemCount] >= (SELECT COUNT(*) FROM [TMS_CNItemLine]
+                                             INNER JOIN [TMS_ConsignmentLine] ON [TMS_ConsignmentLine].[ID] = [TMS_CNItemLine].[ConsignmentLineID]
+                                             WHERE [TMS_ConsignmentLine].[ConsignmentID] = [Pairs].[ConsignmentID])
+                THEN 1 ELSE 0 END AS [AllItemsManifested]
+         , ISNULL([Lines].[ItemsChargeWeight], 0) AS [ItemsChargeWeight]
+    FROM (SELECT [ManifestID], [ConsignmentID] FROM [TMS_ManifestLine]
+          UNION
+          SELECT [ManifestID], [ConsignmentID] FROM [TMS_ManifestConsignmentCost]) AS [Pairs]
+    INNER JOIN [TMS_Manifest] ON [TMS_Manifest].[ID] = [Pairs].[ManifestID]
+    INNER JOIN [TMS_Consignment] ON [TMS_Consignment].[ID] = [Pairs].[ConsignmentID]
+    LEFT JOIN [TMS_ConsignmentCost] ON [TMS_ConsignmentCost].[ConsignmentID] = [Pairs].[ConsignmentID]
+    LEFT JOIN [TMS_ManifestConsignmentCost] AS [MCC] ON [MCC].[ManifestID] = [Pairs].[ManifestID] AND [MCC].[ConsignmentID] = [Pairs].[ConsignmentID]
+    LEFT JOIN (SELECT [Items].[ManifestID], [Items].[ConsignmentID]
+                    , MAX(CASE WHEN [Items].[CNItemLineID] = 0 THEN 1 ELSE 0 END) AS [WholeConsignment]
+                    , SUM(CASE WHEN [Items].[CNItemLineID] > 0 THEN 1 ELSE 0 END) AS [ItemCount]
+                    , SUM(CASE WHEN [TMS_ConsignmentLine].[Items] > 0 THEN [TMS_ConsignmentLine].[CostWeight] * [TMS_CNItemLine].[Items] / [TMS_ConsignmentLine].[Items] ELSE 0 END) AS [ItemsChargeWeight]
+               FROM (SELECT DISTINCT [ManifestID], [ConsignmentID], [CNItemLineID] FROM [TMS_ManifestLine]) AS [Items]
+               LEFT JOIN [TMS_CNItemLine] ON [TMS_CNItemLine].[ID] = [Items].[CNItemLineID]
+               LEFT JOIN [TMS_ConsignmentLine] ON [TMS_ConsignmentLine].[ID] = [TMS_CNItemLine].[ConsignmentLineID]
+               GROUP BY [Items].[ManifestID], [Items].[ConsignmentID]) AS [Lines]
+           ON [Lines].[ManifestID] = [Pairs].[ManifestID] AND [Lines].[ConsignmentID] = [Pairs].[ConsignmentID]
+)
+GO
+-- dbo.GetManifestConsignmentCostUpdatedSince: the rows of dbo.GetManifestConsignmentCost for the manifests a change since
+-- @StartDate touches: a manifest or consignment updated since then (LastUpdated), and every manifest that carries one of
+-- those manifests' consignments, so that each consignment's legs and each manifest's consignments come back whole.
+CREATE FUNCTION [dbo].[GetManifestConsignmentCostUpdatedSince] (@StartDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT [All].*
+    FROM [dbo].[GetManifestConsignmentCost]() AS [All]
+    WHERE [All].[ManifestID] IN (SELECT [Related].[ManifestID]
+                                 FROM [dbo].[GetManifestConsignmentCost]() AS [Related]
+                                 WHERE [Related].[ConsignmentID] IN (SELECT [Changed].[ConsignmentID]
+                                                                     FROM [dbo].[GetManifestConsignmentCost]() AS [Changed]
+                                                                     INNER JOIN [TMS_Manifest] ON [TMS_Manifest].[ID] = [Changed].[ManifestID]
+                                                                     INNER JOIN [TMS_Consignment] ON [TMS_Consignment].[ID] = [Changed].[ConsignmentID]
+                                                                     WHERE [TMS_Manifest].[LastUpdated] >= @StartDate OR [TMS_Consignment].[LastUpdated] >= @StartDate))
+)
+GO
 -- Consignment credits (clsCNCredit) and their lines.
 CREATE TABLE [TMS_CNCredit] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
