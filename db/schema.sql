@@ -4007,11 +4007,14 @@ CREATE TABLE [WMS_CustomerProduct] (
     [LastUpdated] DATETIME NULL
 )
 GO
--- Senders and receivers of goods (a line may be for one of them); only what sales order lines read.
+-- Senders and receivers of goods (a line may be for one of them); what sales order lines read, and the delivery run
+-- and drop sequence that auto manifesting reads.
 CREATE TABLE [SenderReceiver] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(255) NOT NULL DEFAULT '',
-    [Name] NVARCHAR(255) NOT NULL DEFAULT ''
+    [Name] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [DropSequence] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_BankDeposit] (
@@ -5275,7 +5278,7 @@ RETURN (
             AND ([TMS_ManifestTemplate].[AutoCreate_StartDate] IS NULL OR [TMS_ManifestTemplate].[AutoCreate_StartDate] <= GETDATE())
             AND ([TMS_ManifestTemplate].[AutoCreate_EndDate] IS NULL OR [TMS_ManifestTemplate].[AutoCreate_EndDate] >= CAST(GETDATE() AS DATE))) AS [Templates]
     WHERE ([Templates].[LastAutoCreated] IS NULL OR [Templates].[LastAutoCreated] < CAST(GETDATE() AS DATE))
-      AND 1 = CASE DATEDIFF(DAY, '19000101', [Templates].[ManifestDate]) % 7
+      AND 1 = CASE DATEDIFF(DAY, '1900-01-01', [Templates].[ManifestDate]) % 7
                   WHEN 0 THEN [Templates].[Pickup_Monday] WHEN 1 THEN [Templates].[Pickup_Tuesday] WHEN 2 THEN [Templates].[Pickup_Wednesday]
                   WHEN 3 THEN [Templates].[Pickup_Thursday] WHEN 4 THEN [Templates].[Pickup_Friday] WHEN 5 THEN [Templates].[Pickup_Saturday]
                   ELSE [Templates].[Pickup_Sunday] END

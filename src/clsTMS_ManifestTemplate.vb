@@ -387,7 +387,7 @@ Public Class clsTMS_ManifestTemplate
 					.AutoCreate_EndDate = myDataRow("AutoCreate_EndDate")
 				End If
 
-				.AutoCreate_StartDate = myDataRow("AutoCreate_StartDate")
+				If IsDBNull(myDataRow("AutoCreate_StartDate")) = False Then .AutoCreate_StartDate = myDataRow("AutoCreate_StartDate")
 
 				.Code = myDataRow("Code")
 				.Description = myDataRow("Description")

@@ -1,0 +1,97 @@
+''' <summary>Transport manifest templates and auto manifesting: manifests made from templates and consignments put onto their delivery run's manifest, on the stand-in database.</summary>
+Public Class AutoManifestTests
+
+    Private Shared Function SeedParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal iNumber As Integer) As Long
+        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Number", iNumber}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Number)", colParameters))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>The AUTO_NUMBER parameters MANIFEST and MANIFEST_TEMPLATE that number manifests and their templates (table, column, digits, starting number; the prefix comes from the depot).</summary>
+    Private Shared Sub SeedManifestNumbering(ByVal typConnection As clsConnectionVars)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1), ('AUTO_NUMBER', 'MANIFEST_TEMPLATE', 'Manifest template', 'TMS_ManifestTemplate', 'ManifestNumber', '', '', 5, 1)"))
+    End Sub
+
+    Private Shared Function SeedDepot(ByVal typConnection As clsConnectionVars, ByVal sCode As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A local template of the depot (from and to), for a delivery run when one is given, running 08:00 to 17:00.</summary>
+    Private Shared Function NewTemplate(ByVal lDepotID As Long, ByVal lDeliveryRunID As Long) As cls_TMS_ManifestTemplate
+        Return New cls_TMS_ManifestTemplate With {.Code = "LOCAL", .Description = "Local run", .FromDepotID = lDepotID, .ToDepotID = lDepotID, .DeliveryRunID = lDeliveryRunID,
+            .DateEntered = #1/5/2026#, .EstStartDateTime = #1/5/2026 8:00:00 AM#, .EstFinishDateTime = #1/5/2026 5:00:00 PM#}
+    End Function
+
+    <Fact>
+    Public Sub TemplateMakesTomorrowsManifestOnceADay()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
+        SeedManifestNumbering(typConnection)
+        Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
+        Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(lDepotID, 0)
+        With typTemplate
+            .AutoCreate = DBConnector.YesNoType.Yes
+            .AutoCreate_DaysPriorToPickup = 1
+            .Pickup_Monday = DBConnector.YesNoType.Yes : .Pickup_Tuesday = DBConnector.YesNoType.Yes : .Pickup_Wednesday = DBConnector.YesNoType.Yes
+            .Pickup_Thursday = DBConnector.YesNoType.Yes : .Pickup_Friday = DBConnector.YesNoType.Yes : .Pickup_Saturday = DBConnector.YesNoType.Yes : .Pickup_Sunday = DBConnector.YesNoType.Yes
+        End With
+        Assert.True(clsTMS_ManifestTemplate.InsertTMS_Manifest(typTemplate, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.True(clsTMS_ManifestTemplate.AutoCreateManifestFromTemplate(typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsTMS_ManifestTemplate.AutoCreateManifestFromTemplate(typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dsManifests As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [FromDepotID], [DateEntered], [EstStartDateTime], [ManifestNumber] FROM [TMS_Manifest]")
+        Dim rManifest As DataRow = Assert.Single(dsManifests.Tables(0).Rows.Cast(Of DataRow)())
+        Assert.Equal(lDepotID, CLng(rManifest("FromDepotID")))
+        Assert.Equal(Today.AddDays(1), CDate(rManifest("DateEntered")))
+        Assert.Equal(Today.AddDays(1).AddHours(8), CDate(rManifest("EstStartDateTime")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentsGoOntoTheirDeliveryRunsManifestInDropOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
+        SeedManifestNumbering(typConnection)
+        Dim lEnteredID As Long = SeedParam(typConnection, "CONSIGN_OPER_STATUS", "ENTERED", CInt(eConsignOperStatus.Entered))
+        Dim lPickupID As Long = SeedParam(typConnection, "TRACKING_STATUS", "PICKUP", CInt(e_TrackingStatus.Pickup))
+        SeedParam(typConnection, "TRACKING_STATUS", "SCHEDULED", CInt(e_TrackingStatus.Scheduled))
+        Dim lSenderLocationID As Long = SeedParam(typConnection, "TRACKING_LOCATION", "SENDER", 1)
+        Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
+        Dim typRun As New cls_DeliveryRun With {.Code = "NTH", .Description = "North side", .DepotID = lDepotID}
+        Assert.True(clsDeliveryRun.InsertDeliveryRun(typRun, typConnection))
+        Assert.True(clsTMS_ManifestTemplate.InsertTMS_Manifest(NewTemplate(lDepotID, typRun.ID), typConnection), typConnection.chlHandler.GetMessageHistory())
+        ' Two receivers on the run, the second one dropped first; each consignment waits for pickup at its sender.
+        Dim lstIDs As New List(Of Long)
+        For Each iDrop As Integer In {2, 1}
+            Assert.True(dbc.ExecSQL("INSERT INTO [SenderReceiver] ([Code], [Name], [DeliveryRunID], [DropSequence]) VALUES (@Code, @Code, @RunID, @Drop)", New Hashtable From {{"@Code", "R" & iDrop}, {"@RunID", typRun.ID}, {"@Drop", iDrop}}))
+            Dim colConsignment As New Hashtable From {{"@Number", "CN" & iDrop}, {"@ReceiverID", dbc.Identity}, {"@StatusID", lEnteredID}, {"@DepotID", lDepotID}, {"@Date", Today}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverID], [PhysicalStatusID], [PickupDepotID], [DeliveryDepotID], [DeliveryDate]) VALUES (@Number, @ReceiverID, @StatusID, @DepotID, @DepotID, @Date)", colConsignment))
+            lstIDs.Add(dbc.Identity)
+            Dim colPlanning As New Hashtable From {{"@ConsignmentID", dbc.Identity}, {"@StatusID", lPickupID}, {"@LocationID", lSenderLocationID}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [StatusID], [LocationReferenceTypeID]) VALUES (@ConsignmentID, @StatusID, @LocationID)", colPlanning))
+        Next
+        ' The listing a caller passes: each consignment's ID, status value and delivery run.
+        Dim tblList As New DataTable
+        tblList.Columns.Add("ID", GetType(Long))
+        tblList.Columns.Add("StatusValue", GetType(Decimal))
+        tblList.Columns.Add("DeliveryRunID", GetType(Long))
+        For Each lID As Long In lstIDs
+            tblList.Rows.Add(lID, CDec(eConsignOperStatus.Entered), typRun.ID)
+        Next
+        Dim typResults As clsAutoManifest.AutoManifestResults = Nothing
+
+        Assert.True(clsAutoManifest.AutoManifestConsignmentListing(tblList.DefaultView, typConnection, New cls_TaskHeader, typResults))
+
+        Assert.Equal(2, typResults.iConsignmentsProcessed)
+        Dim lManifestID As Long = Assert.Single(typResults.lstManifests)
+        Dim dsLines As DataSet = dbc.GetDataSet("SELECT [ConsignmentID], [ManifestType] FROM [TMS_ManifestLine] WHERE [ManifestID] = @ID ORDER BY [OrderPosition]", New Hashtable From {{"@ID", lManifestID}})
+        Assert.Equal({lstIDs(1), lstIDs(0)}, dsLines.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CLng(r("ConsignmentID"))).ToArray())
+        Assert.Equal(CInt(e_ManifestType.Pickup), CInt(dsLines.Tables(0).Rows(0)("ManifestType")))
+        Assert.Equal(typRun.ID, CLng(dbc.GetDataSet("SELECT [DeliveryRunID] FROM [TMS_Manifest] WHERE [ID] = @ID", New Hashtable From {{"@ID", lManifestID}}).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
