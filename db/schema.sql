@@ -3827,7 +3827,7 @@ GO
 CREATE TABLE [FML_BatchCardLine] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [BatchCardID] INT NULL, [ProductID] INT NULL, [MixName] NVARCHAR(100) NULL, [StdQuantity] DECIMAL(18,4) NULL, [ActualQuantity] DECIMAL(18,4) NULL,
-    [UOMID] INT NULL, [SOHStdQuantity] DECIMAL(18,4) NULL, [SOHActualQty] DECIMAL(18,4) NULL, [SOHStdQtyCompleted] DECIMAL(18,4) NULL,
+    [UOMID] INT NULL, [SOHStdQuantity] DECIMAL(18,4) NULL, [SOHActualQty] DECIMAL(18,4) NULL, [SOHStdQtyCompleted] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [IsPackaging] INT NULL, [IsPrePack] INT NULL, [Notes] NVARCHAR(MAX) NULL, [ProductCost] DECIMAL(18,4) NULL,
     [TargetAmount] DECIMAL(18,4) NULL, [TargetUOMID] INT NULL, [Wastage] DECIMAL(18,4) NULL
 )
@@ -4007,12 +4007,14 @@ CREATE TABLE [WMS_CustomerProduct] (
     [LastUpdated] DATETIME NULL
 )
 GO
--- Senders and receivers of goods (a line may be for one of them); what sales order lines read, and the delivery run
--- and drop sequence that auto manifesting reads.
+-- Senders and receivers of goods (a line may be for one of them); what sales order lines read, their debtor and
+-- creditor, and the delivery run and drop sequence that auto manifesting reads.
 CREATE TABLE [SenderReceiver] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(255) NOT NULL DEFAULT '',
     [Name] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [CreditorID] INT NOT NULL DEFAULT 0,
     [DeliveryRunID] INT NOT NULL DEFAULT 0,
     [DropSequence] INT NOT NULL DEFAULT 0
 )
@@ -5104,8 +5106,9 @@ GO
 -- (SELECT ...)); no multi-statement table functions (RETURNS @t TABLE). A body takes its parameters as
 -- variables and keeps to the T-SQL that the SQL Server stand-in runs too: DECLARE (also @t TABLE (...)),
 -- SET @v = ..., SELECT @v = ... FROM ..., IF ... ELSE with BEGIN ... END, INSERT / UPDATE / DELETE / SELECT,
--- EXEC, RAISERROR and RETURN; no WHILE, cursors, TRY ... CATCH or transactions of its own. A SELECT @v = ...
--- over several rows takes them in the order the database reads them, whatever its ORDER BY.
+-- WHILE, cursors (DECLARE c CURSOR FOR ..., OPEN, FETCH NEXT ... INTO, CLOSE, DEALLOCATE), EXEC, RAISERROR and RETURN;
+-- no TRY ... CATCH or transactions of its own. A SELECT @v = ... over several rows takes them in the order the
+-- database reads them, whatever its ORDER BY.
 -- A GetSQL_* builder that fails returns EXEC LogCriticalError 'Method' in place of its statement: running it
 -- fails with an error that names the method, which the connector keeps for GetErrorException.
 CREATE PROCEDURE [dbo].[LogCriticalError] @MethodName NVARCHAR(255)
@@ -9602,6 +9605,19 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MASTE
     ('MASTER_BATCH_STATUS', 'CANCELLED', 'Cancelled', 6), ('MASTER_BATCH_STATUS', 'CHILDWIP', 'Child work in progress', 7),
     ('MASTER_BATCH_STATUS', 'ENTERED', 'Entered', 8)
 GO
+-- Cost updates: the costs a product's update may take (MFG_COST_UPDATE_GROUPS, NumField1 holds eMFGCostUpdateGroup) and the
+-- client preference group of its defaults (DEFAULT_METHOD, DRILL_DOWN, SHOW_...).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MFG_COST_UPDATE_GROUPS', 'THEORY', 'Theoretical', 1),
+    ('MFG_COST_UPDATE_GROUPS', 'ACTUAL', 'Last actual', 2), ('MFG_COST_UPDATE_GROUPS', 'AVERAGE', 'Average', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'MFG_COST_UPDATE', 'Manufacturing cost update')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'DEFAULT_METHOD', 'The costs a cost update takes by default')
+GO
+-- MFG pick job statuses (clsPickJobStatusVar, MFG_PICK_JOB_STATUS): NumField1 holds eBatchPickJobStatus.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MFG_PICK_JOB_STATUS', 'PICKGEN', 'Pick generated', 1),
+    ('MFG_PICK_JOB_STATUS', 'ISSUED', 'Issued', 2), ('MFG_PICK_JOB_STATUS', 'COMPLETED', 'Completed', 3)
+GO
 -- The kinds of procedure line (clsProcedureLineTypeVar): NumField1 holds eProcedureLineType.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PROCEDURE_LINE_TYPE', 'PROD', 'Product', 1),
     ('PROCEDURE_LINE_TYPE', 'STD', 'Standard comment', 2), ('PROCEDURE_LINE_TYPE', 'FREE', 'Free comment', 3)
@@ -10253,199 +10269,193 @@ CREATE TABLE [CustomerProductCost] (
     [LastUpdated] DATETIME NULL
 )
 GO
--- The area's database functions and procedure, written from their callers. They wait, commented out, until the
--- stand-in takes CREATE FUNCTION / CREATE PROCEDURE batches, recursive WITH and STRING_AGG ... WITHIN GROUP (issue 12);
--- then each line loses its leading "--   " and each "--   GO" becomes a GO line.
---   -- Where a completion or a plan falls (dbo.GetCompletionShiftDetails(date, ShiftID), CROSS APPLY in clsBatchCardPlan,
---   -- clsBatchCardCompletion, clsPlanMoveScheduledItems, clsShiftPlanning, clsTimeCard, clsModifyTraceabilityFunction):
---   -- the start of the shift that holds the date (a date alone is the shift starting that day; a time up to the end of an
---   -- overnight shift belongs to the shift that started the day before), that start's date, and the reporting date (the
---   -- start date moved on by the shift's ReportingDateAdjust days). No row for an unknown shift.
---   CREATE FUNCTION dbo.GetCompletionShiftDetails (@CompletionDate DATETIME, @ShiftID INT)
---   RETURNS TABLE
---   AS
---   RETURN
---       SELECT [D].[ShiftStartDateTime],
---              CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME) AS [ShiftStartDateOnly],
---              DATEADD(day, [D].[ReportingDateAdjust], CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME)) AS [ShiftReportingDate]
---       FROM (SELECT DATEADD(minute, [M].[StartMinutes],
---                        DATEADD(day, CASE WHEN [M].[Minutes] > 0 AND [M].[EndMinutes] < [M].[StartMinutes] AND [M].[Minutes] <= [M].[EndMinutes] THEN -1 ELSE 0 END, [M].[Day])) AS [ShiftStartDateTime],
---                    [M].[ReportingDateAdjust]
---             FROM (SELECT CAST(CAST(@CompletionDate AS DATE) AS DATETIME) AS [Day],
---                          DATEDIFF(minute, CAST(CAST(@CompletionDate AS DATE) AS DATETIME), @CompletionDate) AS [Minutes],
---                          DATEDIFF(minute, CAST(CAST([Shift].[StartTime] AS DATE) AS DATETIME), [Shift].[StartTime]) AS [StartMinutes],
---                          DATEDIFF(minute, CAST(CAST([Shift].[EndTime] AS DATE) AS DATETIME), [Shift].[EndTime]) AS [EndMinutes],
---                          [Shift].[ReportingDateAdjust]
---                   FROM [Shift]
---                   WHERE [Shift].[ID] = @ShiftID) AS [M]) AS [D]
---   GO
---   -- The batch cards of a master batch and all their sub batches (EXEC FML_MasterBatchGetSubBatches in clsMasterBatch and
---   -- clsMasterBatchPlanning): one row of two comma lists in the same order, the batch card IDs and their dependency depth
---   -- (1 for the master batch's own cards, one more for each level of sub batch below), deepest first, so a caller that
---   -- reads the lists from the end meets each parent before its children. Empty lists when there are none.
---   CREATE PROCEDURE FML_MasterBatchGetSubBatches
---       @MasterBatchID INT
---   AS
---   BEGIN
---       WITH [SubBatches] ([ID], [Depth]) AS (
---           SELECT [BC].[ID], 1
---           FROM [FML_BatchCard] [BC]
---           WHERE [BC].[MasterBatchID] = @MasterBatchID
---             AND NOT EXISTS (SELECT 1 FROM [FML_BatchCard] [P]
---                             WHERE [P].[ID] = [BC].[ParentBatchCardID] AND [P].[ID] <> [BC].[ID] AND [P].[MasterBatchID] = @MasterBatchID)
---           UNION ALL
---           SELECT [C].[ID], [S].[Depth] + 1
---           FROM [FML_BatchCard] [C]
---           INNER JOIN [SubBatches] [S] ON [C].[ParentBatchCardID] = [S].[ID] AND [C].[ID] <> [S].[ID]
---       )
---       SELECT ISNULL(STRING_AGG(CAST([ID] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [BatchCardIDs],
---              ISNULL(STRING_AGG(CAST([Depth] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [Depths]
---       FROM [SubBatches]
---   END
---   GO
---   -- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
---   -- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
---   CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
---   RETURNS DECIMAL(18,6)
---   AS
---   BEGIN
---       RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
---                      WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
---                      ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
---   END
---   GO
---   -- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
---   -- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
---   -- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
---   CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
---   RETURNS DECIMAL(18,6)
---   AS
---   BEGIN
---       RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
---                                  WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
---                                  ORDER BY [Active] DESC, [ID]), 1)
---   END
---   GO
---   -- shared with transport: a UTC date and time in a time zone's local time (dbo.ConvertFromUTCDate(date, TimeZoneID,
---   -- Offset, DSTUsedFlag), clsQA_Answer, clsPreTripAnswerLine, clsWorkDiaryLine): the zone's offset in hours, one hour
---   -- more when the zone uses daylight saving and a [TimeZoneDSTDate] period of the zone holds the date, as
---   -- clsTimeZone.GetOffset reckons it.
---   CREATE FUNCTION dbo.ConvertFromUTCDate (@UTCDate DATETIME, @TimeZoneID INT, @Offset FLOAT, @DSTUsedFlag INT)
---   RETURNS DATETIME
---   AS
---   BEGIN
---       RETURN DATEADD(minute, CAST(ROUND((@Offset
---                  + CASE WHEN @DSTUsedFlag = 1 AND EXISTS (SELECT 1 FROM [TimeZoneDSTDate]
---                                                           WHERE [TimeZoneID] = @TimeZoneID
---                                                             AND [StartDate] <= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate)
---                                                             AND [EndDate] >= DATEADD(minute, CAST(ROUND(@Offset * 60, 0) AS INT), @UTCDate))
---                         THEN 1 ELSE 0 END) * 60, 0) AS INT), @UTCDate)
---   END
---   GO
---   -- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
---   -- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
---   -- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
---   -- its own formula is costed through that formula's lines instead), over the units a base batch makes (BaseQty in the
---   -- formula's unit, turned into the product's stock unit). Labour and overhead: the default procedure's hours for the
---   -- product per base batch at the direct and overhead hourly rates of the formula's default work centre, over the same
---   -- units. External: 0 (a formula has no outside processes). @BestListOnly and @ShowZeroCosts are the list's display
---   -- choices: with @ShowZeroCosts 0 a product whose costs are all 0 gives no row.
---   CREATE FUNCTION dbo.GetFormulaCosts (@ProductID INT, @CostDate DATETIME, @DrillDown INT, @BestListOnly INT,
---                                        @ShowZeroCosts INT, @PricingMethod INT, @CustomerID INT)
---   RETURNS TABLE
---   AS
---   RETURN
---       WITH [Lines] ([ProductID], [Factor], [IsPackaging], [Depth]) AS (
---           SELECT [L].[ProductID], CAST([L].[Quantity] AS FLOAT), [L].[IsPackaging], 1
---           FROM [Product] [P]
---           INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [P].[FormulaID] AND [L].[ProductID] > 0
---           WHERE [P].[ID] = @ProductID
---           UNION ALL
---           SELECT [L].[ProductID], [X].[Factor] * [L].[Quantity] / [F].[BaseQty], [X].[IsPackaging], [X].[Depth] + 1
---           FROM [Lines] [X]
---           INNER JOIN [Product] [P] ON [P].[ID] = [X].[ProductID] AND [P].[FormulaID] > 0
---           INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
---           INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [F].[ID] AND [L].[ProductID] > 0
---           WHERE @DrillDown = 1 AND [X].[Depth] < 20
---       ),
---       [Costed] ([IsPackaging], [Cost]) AS (
---           SELECT [X].[IsPackaging],
---                  [X].[Factor] * ISNULL(CASE WHEN @PricingMethod = 1 THEN
---                                            (SELECT TOP 1 [CPC].[CostPrice] FROM [CustomerProductCost] [CPC]
---                                             WHERE [CPC].[CustomerID] = @CustomerID AND [CPC].[ProductID] = [X].[ProductID] AND [CPC].[EffectiveDate] <= @CostDate
---                                             ORDER BY [CPC].[EffectiveDate] DESC, [CPC].[ID] DESC)
---                                        END, dbo.GetProductCost([X].[ProductID], @CostDate))
---           FROM [Lines] [X]
---           WHERE NOT (@DrillDown = 1 AND EXISTS (SELECT 1 FROM [Product] [P2]
---                                                 INNER JOIN [FML_Formula] [F2] ON [F2].[ID] = [P2].[FormulaID] AND [F2].[BaseQty] > 0
---                                                 INNER JOIN [FML_FormulaLine] [L2] ON [L2].[FormulaID] = [F2].[ID] AND [L2].[ProductID] > 0
---                                                 WHERE [P2].[ID] = [X].[ProductID]))
---       ),
---       [Batch] ([ProductID], [Units], [LabourHours], [OverheadHours], [DirectHour], [OverheadHour]) AS (
---           SELECT [P].[ID],
---                  [F].[BaseQty] * ISNULL((SELECT TOP 1 [U].[ConversionQty] FROM [ProdAltUOM] [U] WHERE [U].[ProductID] = [P].[ID] AND [U].[UOMID] = [F].[UOMID] ORDER BY [U].[Active] DESC, [U].[ID]), 1),
---                  ISNULL((SELECT TOP 1 [PFP].[LabourHours] FROM [FML_Procedure] [PR]
---                          INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
---                          WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
---                  ISNULL((SELECT TOP 1 [PFP].[OverheadHours] FROM [FML_Procedure] [PR]
---                          INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
---                          WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
---                  ISNULL((SELECT TOP 1 [WC].[DirectHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
---                          WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0),
---                  ISNULL((SELECT TOP 1 [WC].[OverheadHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
---                          WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0)
---           FROM [Product] [P]
---           INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
---           WHERE [P].[ID] = @ProductID
---       )
---       SELECT [B].[ProductID],
---              ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 0), 0) / [B].[Units] AS [MaterialCost],
---              [B].[LabourHours] * [B].[DirectHour] / [B].[Units] AS [LabourCost],
---              [B].[OverheadHours] * [B].[OverheadHour] / [B].[Units] AS [OverheadCost],
---              ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 1), 0) / [B].[Units] AS [PackagingCost],
---              CAST(0 AS FLOAT) AS [ExternalCost]
---       FROM [Batch] [B]
---       WHERE [B].[Units] > 0
---         AND (@ShowZeroCosts = 1 OR ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C]), 0) + [B].[LabourHours] * [B].[DirectHour] + [B].[OverheadHours] * [B].[OverheadHour] > 0)
---   GO
---   -- The theoretical unit costs of a product made by a bill of materials (SELECT * FROM dbo.GetBOMProducts(BOMID, date,
---   -- 1, 1) in clsMFG_CostUpdate): one row for the BOM's product. Material: every component at the foot of the BOM's tree
---   -- at its cost on the date, times the quantities down its branch. With @IncludeRouting 1 labour and overhead come from
---   -- the operations of the BOM's default routing: set-up hours spread over the routing's batch size plus fabrication
---   -- hours, at the direct and overhead hourly rates of each operation's work centre; operations at an offsite work
---   -- centre give their process unit cost as the external cost instead. @SummaryOnly 1 (the only value its callers pass)
---   -- gives that one row.
---   CREATE FUNCTION dbo.GetBOMProducts (@BOMID INT, @CostDate DATETIME, @SummaryOnly INT, @IncludeRouting INT)
---   RETURNS TABLE
---   AS
---   RETURN
---       WITH [Tree] ([ID], [ProductID], [Factor], [Depth]) AS (
---           SELECT [BP].[ID], [BP].[ProductID], CAST(1 AS FLOAT), 0
---           FROM [MFG_BOMProcess] [BP]
---           WHERE [BP].[BOMID] = @BOMID AND [BP].[ParentID] = 0
---           UNION ALL
---           SELECT [C].[ID], [C].[ProductID], [T].[Factor] * [C].[Quantity], [T].[Depth] + 1
---           FROM [Tree] [T]
---           INNER JOIN [MFG_BOMProcess] [C] ON [C].[ParentID] = [T].[ID] AND [C].[BOMID] = @BOMID AND [C].[ID] <> [T].[ID]
---           WHERE [T].[Depth] < 20
---       ),
---       [Operations] ([Hours], [DirectHour], [OverheadHour], [Offsite], [ProcessUnitCost]) AS (
---           SELECT [O].[SetupHours] / CASE WHEN [R].[BatchSize] > 0 THEN [R].[BatchSize] ELSE 1 END + [O].[FabricationHours],
---                  [WC].[DirectHour], [WC].[OverheadHour], [WC].[Offsite], [O].[ProcessUnitCost]
---           FROM [MFG_RoutingDetail] [R]
---           INNER JOIN [MFG_RoutingOperation] [O] ON [O].[RoutingDetailID] = [R].[ID]
---           INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [O].[WorkCentreID]
---           WHERE [R].[BOMID] = @BOMID AND [R].[DefaultEntry] = 1 AND [R].[Active] = 1 AND @IncludeRouting = 1
---       )
---       SELECT [B].[ProductID],
---              ISNULL((SELECT SUM([T].[Factor] * dbo.GetProductCost([T].[ProductID], @CostDate)) FROM [Tree] [T]
---                      WHERE [T].[Depth] > 0 AND NOT EXISTS (SELECT 1 FROM [MFG_BOMProcess] [K] WHERE [K].[ParentID] = [T].[ID] AND [K].[BOMID] = @BOMID AND [K].[ID] <> [T].[ID])), 0) AS [MaterialCost],
---              ISNULL((SELECT SUM([O].[Hours] * [O].[DirectHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [LabourCost],
---              ISNULL((SELECT SUM([O].[Hours] * [O].[OverheadHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [OverheadCost],
---              ISNULL((SELECT SUM([O].[ProcessUnitCost]) FROM [Operations] [O] WHERE [O].[Offsite] <> 0), 0) AS [ExternalCost]
---       FROM [MFG_BOM] [B]
---       WHERE [B].[ID] = @BOMID AND @SummaryOnly = 1
---   GO
+-- Where a completion or a plan falls (dbo.GetCompletionShiftDetails(date, ShiftID), CROSS APPLY in clsBatchCardPlan,
+-- clsBatchCardCompletion, clsPlanMoveScheduledItems, clsShiftPlanning, clsTimeCard, clsModifyTraceabilityFunction):
+-- the start of the shift that holds the date (a date alone is the shift starting that day; a time up to the end of an
+-- overnight shift belongs to the shift that started the day before), that start's date, and the reporting date (the
+-- start date moved on by the shift's ReportingDateAdjust days). No row for an unknown shift.
+CREATE FUNCTION dbo.GetCompletionShiftDetails (@CompletionDate DATETIME, @ShiftID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT [D].[ShiftStartDateTime],
+           CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME) AS [ShiftStartDateOnly],
+           DATEADD(day, [D].[ReportingDateAdjust], CAST(CAST([D].[ShiftStartDateTime] AS DATE) AS DATETIME)) AS [ShiftReportingDate]
+    FROM (SELECT DATEADD(minute, [M].[StartMinutes],
+                     DATEADD(day, CASE WHEN [M].[Minutes] > 0 AND [M].[EndMinutes] < [M].[StartMinutes] AND [M].[Minutes] <= [M].[EndMinutes] THEN -1 ELSE 0 END, [M].[Day])) AS [ShiftStartDateTime],
+                 [M].[ReportingDateAdjust]
+          FROM (SELECT CAST(CAST(@CompletionDate AS DATE) AS DATETIME) AS [Day],
+                       DATEDIFF(minute, CAST(CAST(@CompletionDate AS DATE) AS DATETIME), @CompletionDate) AS [Minutes],
+                       DATEDIFF(minute, CAST(CAST([Shift].[StartTime] AS DATE) AS DATETIME), [Shift].[StartTime]) AS [StartMinutes],
+                       DATEDIFF(minute, CAST(CAST([Shift].[EndTime] AS DATE) AS DATETIME), [Shift].[EndTime]) AS [EndMinutes],
+                       [Shift].[ReportingDateAdjust]
+                FROM [Shift]
+                WHERE [Shift].[ID] = @ShiftID) AS [M]) AS [D]
+)
+GO
+-- The batch cards of a master batch and all their sub batches (EXEC FML_MasterBatchGetSubBatches in clsMasterBatch and
+-- clsMasterBatchPlanning): one row of two comma lists in the same order, the batch card IDs and their dependency depth
+-- (1 for the master batch's own cards, one more for each level of sub batch below), deepest first, so a caller that
+-- reads the lists from the end meets each parent before its children. Empty lists when there are none.
+CREATE PROCEDURE FML_MasterBatchGetSubBatches
+    @MasterBatchID INT
+AS
+BEGIN
+    WITH [SubBatches] ([ID], [Depth]) AS (
+        SELECT [BC].[ID], 1
+        FROM [FML_BatchCard] [BC]
+        WHERE [BC].[MasterBatchID] = @MasterBatchID
+          AND NOT EXISTS (SELECT 1 FROM [FML_BatchCard] [P]
+                          WHERE [P].[ID] = [BC].[ParentBatchCardID] AND [P].[ID] <> [BC].[ID] AND [P].[MasterBatchID] = @MasterBatchID)
+        UNION ALL
+        SELECT [C].[ID], [S].[Depth] + 1
+        FROM [FML_BatchCard] [C]
+        INNER JOIN [SubBatches] [S] ON [C].[ParentBatchCardID] = [S].[ID] AND [C].[ID] <> [S].[ID]
+    ),
+    [Numbered] ([ID], [Depth], [N]) AS (
+        SELECT [ID], [Depth], ROW_NUMBER() OVER (ORDER BY [Depth] DESC, [ID])
+        FROM [SubBatches]
+    ),
+    [Joined] ([N], [IDs], [Depths]) AS (
+        SELECT [N], CAST([ID] AS NVARCHAR(MAX)), CAST([Depth] AS NVARCHAR(MAX))
+        FROM [Numbered]
+        WHERE [N] = 1
+        UNION ALL
+        SELECT [X].[N], [J].[IDs] + ',' + CAST([X].[ID] AS NVARCHAR(MAX)), [J].[Depths] + ',' + CAST([X].[Depth] AS NVARCHAR(MAX))
+        FROM [Joined] [J]
+        INNER JOIN [Numbered] [X] ON [X].[N] = [J].[N] + 1
+    )
+    SELECT ISNULL((SELECT TOP 1 [IDs] FROM [Joined] ORDER BY [N] DESC), '') AS [BatchCardIDs],
+           ISNULL((SELECT TOP 1 [Depths] FROM [Joined] ORDER BY [N] DESC), '') AS [Depths]
+END
+GO
+-- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
+-- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
+CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
+                   WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
+                   ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
+END
+GO
+-- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
+-- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
+-- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
+CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
+                               WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
+                               ORDER BY [Active] DESC, [ID]), 1)
+END
+GO
+-- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
+-- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
+-- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
+-- its own formula is costed through that formula's lines instead), over the units a base batch makes (BaseQty in the
+-- formula's unit, turned into the product's stock unit). Labour and overhead: the default procedure's hours for the
+-- product per base batch at the direct and overhead hourly rates of the formula's default work centre, over the same
+-- units. External: 0 (a formula has no outside processes). @BestListOnly and @ShowZeroCosts are the list's display
+-- choices: with @ShowZeroCosts 0 a product whose costs are all 0 gives no row.
+CREATE FUNCTION dbo.GetFormulaCosts (@ProductID INT, @CostDate DATETIME, @DrillDown INT, @BestListOnly INT,
+                                     @ShowZeroCosts INT, @PricingMethod INT, @CustomerID INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH [Lines] ([ProductID], [Factor], [IsPackaging], [Depth]) AS (
+        SELECT [L].[ProductID], CAST([L].[Quantity] AS FLOAT), [L].[IsPackaging], 1
+        FROM [Product] [P]
+        INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [P].[FormulaID] AND [L].[ProductID] > 0
+        WHERE [P].[ID] = @ProductID
+        UNION ALL
+        SELECT [L].[ProductID], [X].[Factor] * [L].[Quantity] / [F].[BaseQty], [X].[IsPackaging], [X].[Depth] + 1
+        FROM [Lines] [X]
+        INNER JOIN [Product] [P] ON [P].[ID] = [X].[ProductID] AND [P].[FormulaID] > 0
+        INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
+        INNER JOIN [FML_FormulaLine] [L] ON [L].[FormulaID] = [F].[ID] AND [L].[ProductID] > 0
+        WHERE @DrillDown = 1 AND [X].[Depth] < 20
+    ),
+    [Costed] ([IsPackaging], [Cost]) AS (
+        SELECT [X].[IsPackaging],
+               [X].[Factor] * ISNULL(CASE WHEN @PricingMethod = 1 THEN
+                                         (SELECT TOP 1 [CPC].[CostPrice] FROM [CustomerProductCost] [CPC]
+                                          WHERE [CPC].[CustomerID] = @CustomerID AND [CPC].[ProductID] = [X].[ProductID] AND [CPC].[EffectiveDate] <= @CostDate
+                                          ORDER BY [CPC].[EffectiveDate] DESC, [CPC].[ID] DESC)
+                                     END, dbo.GetProductCost([X].[ProductID], @CostDate))
+        FROM [Lines] [X]
+        WHERE NOT (@DrillDown = 1 AND EXISTS (SELECT 1 FROM [Product] [P2]
+                                              INNER JOIN [FML_Formula] [F2] ON [F2].[ID] = [P2].[FormulaID] AND [F2].[BaseQty] > 0
+                                              INNER JOIN [FML_FormulaLine] [L2] ON [L2].[FormulaID] = [F2].[ID] AND [L2].[ProductID] > 0
+                                              WHERE [P2].[ID] = [X].[ProductID]))
+    ),
+    [Batch] ([ProductID], [Units], [LabourHours], [OverheadHours], [DirectHour], [OverheadHour]) AS (
+        SELECT [P].[ID],
+               [F].[BaseQty] * ISNULL((SELECT TOP 1 [U].[ConversionQty] FROM [ProdAltUOM] [U] WHERE [U].[ProductID] = [P].[ID] AND [U].[UOMID] = [F].[UOMID] ORDER BY [U].[Active] DESC, [U].[ID]), 1),
+               ISNULL((SELECT TOP 1 [PFP].[LabourHours] FROM [FML_Procedure] [PR]
+                       INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
+                       WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
+               ISNULL((SELECT TOP 1 [PFP].[OverheadHours] FROM [FML_Procedure] [PR]
+                       INNER JOIN [FML_ProcedureFinProduct] [PFP] ON [PFP].[ProcedureID] = [PR].[ID] AND [PFP].[ProductID] = [P].[ID]
+                       WHERE [PR].[FormulaID] = [F].[ID] AND [PR].[Active] = 1 ORDER BY [PR].[DefaultEntry] DESC, [PR].[IssueNo] DESC), 0),
+               ISNULL((SELECT TOP 1 [WC].[DirectHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
+                       WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0),
+               ISNULL((SELECT TOP 1 [WC].[OverheadHour] FROM [FML_FMWorkCentre] [FWC] INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [FWC].[WorkCentreID]
+                       WHERE [FWC].[FormulaID] = [F].[ID] ORDER BY [FWC].[IsDefault] DESC, [FWC].[ID]), 0)
+        FROM [Product] [P]
+        INNER JOIN [FML_Formula] [F] ON [F].[ID] = [P].[FormulaID] AND [F].[BaseQty] > 0
+        WHERE [P].[ID] = @ProductID
+    )
+    SELECT [B].[ProductID],
+           ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 0), 0) / [B].[Units] AS [MaterialCost],
+           [B].[LabourHours] * [B].[DirectHour] / [B].[Units] AS [LabourCost],
+           [B].[OverheadHours] * [B].[OverheadHour] / [B].[Units] AS [OverheadCost],
+           ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C] WHERE [C].[IsPackaging] = 1), 0) / [B].[Units] AS [PackagingCost],
+           CAST(0 AS FLOAT) AS [ExternalCost]
+    FROM [Batch] [B]
+    WHERE [B].[Units] > 0
+      AND (@ShowZeroCosts = 1 OR ISNULL((SELECT SUM([C].[Cost]) FROM [Costed] [C]), 0) + [B].[LabourHours] * [B].[DirectHour] + [B].[OverheadHours] * [B].[OverheadHour] > 0)
+GO
+-- The theoretical unit costs of a product made by a bill of materials (SELECT * FROM dbo.GetBOMProducts(BOMID, date,
+-- 1, 1) in clsMFG_CostUpdate): one row for the BOM's product. Material: every component at the foot of the BOM's tree
+-- at its cost on the date, times the quantities down its branch. With @IncludeRouting 1 labour and overhead come from
+-- the operations of the BOM's default routing: set-up hours spread over the routing's batch size plus fabrication
+-- hours, at the direct and overhead hourly rates of each operation's work centre; operations at an offsite work
+-- centre give their process unit cost as the external cost instead. @SummaryOnly 1 (the only value its callers pass)
+-- gives that one row.
+CREATE FUNCTION dbo.GetBOMProducts (@BOMID INT, @CostDate DATETIME, @SummaryOnly INT, @IncludeRouting INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH [Tree] ([ID], [ProductID], [Factor], [Depth]) AS (
+        SELECT [BP].[ID], [BP].[ProductID], CAST(1 AS FLOAT), 0
+        FROM [MFG_BOMProcess] [BP]
+        WHERE [BP].[BOMID] = @BOMID AND [BP].[ParentID] = 0
+        UNION ALL
+        SELECT [C].[ID], [C].[ProductID], [T].[Factor] * [C].[Quantity], [T].[Depth] + 1
+        FROM [Tree] [T]
+        INNER JOIN [MFG_BOMProcess] [C] ON [C].[ParentID] = [T].[ID] AND [C].[BOMID] = @BOMID AND [C].[ID] <> [T].[ID]
+        WHERE [T].[Depth] < 20
+    ),
+    [Operations] ([Hours], [DirectHour], [OverheadHour], [Offsite], [ProcessUnitCost]) AS (
+        SELECT [O].[SetupHours] / CASE WHEN [R].[BatchSize] > 0 THEN [R].[BatchSize] ELSE 1 END + [O].[FabricationHours],
+               [WC].[DirectHour], [WC].[OverheadHour], [WC].[Offsite], [O].[ProcessUnitCost]
+        FROM [MFG_RoutingDetail] [R]
+        INNER JOIN [MFG_RoutingOperation] [O] ON [O].[RoutingDetailID] = [R].[ID]
+        INNER JOIN [MFG_WorkCentre] [WC] ON [WC].[ID] = [O].[WorkCentreID]
+        WHERE [R].[BOMID] = @BOMID AND [R].[DefaultEntry] = 1 AND [R].[Active] = 1 AND @IncludeRouting = 1
+    )
+    SELECT [B].[ProductID],
+           ISNULL((SELECT SUM([T].[Factor] * dbo.GetProductCost([T].[ProductID], @CostDate)) FROM [Tree] [T]
+                   WHERE [T].[Depth] > 0 AND NOT EXISTS (SELECT 1 FROM [MFG_BOMProcess] [K] WHERE [K].[ParentID] = [T].[ID] AND [K].[BOMID] = @BOMID AND [K].[ID] <> [T].[ID])), 0) AS [MaterialCost],
+           ISNULL((SELECT SUM([O].[Hours] * [O].[DirectHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [LabourCost],
+           ISNULL((SELECT SUM([O].[Hours] * [O].[OverheadHour]) FROM [Operations] [O] WHERE [O].[Offsite] = 0), 0) AS [OverheadCost],
+           ISNULL((SELECT SUM([O].[ProcessUnitCost]) FROM [Operations] [O] WHERE [O].[Offsite] <> 0), 0) AS [ExternalCost]
+    FROM [MFG_BOM] [B]
+    WHERE [B].[ID] = @BOMID AND @SummaryOnly = 1
+GO
 -- Stored statement grdStockPutawayBatchBin (clsPutAwayBatchBin.GetPutAwayBatchBins): the batches and bins of a put-away
 -- (%PutAwayID%), every column Populate_WMS_PutAwayBatchBin reads, with the product and bin the grid shows (%LangID%).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
@@ -10463,6 +10473,181 @@ VALUES ('grdStockPutawayBatchBin',
 GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
+-- Senders and receivers' names, contacts and notes by language (shared with transport).
+CREATE TABLE [SenderReceiver_ML] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [LanguageID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(255) NULL,
+    [Name] NVARCHAR(255) NULL,
+    [ContactPerson] NVARCHAR(255) NULL,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+-- Sales order bulk slips: the codes (@UseCode 1) or descriptions of a slip's delivery runs in one line, joined with ', '.
+CREATE FUNCTION [dbo].[ConcatSalesBulkDelivRuns] (@SalesOrderBulkSlipID INT, @UseCode INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    DECLARE @Runs NVARCHAR(MAX)
+    SELECT @Runs = COALESCE(@Runs + ', ', '') + CASE WHEN @UseCode = 1 THEN ISNULL(DeliveryRun.Code, '') ELSE ISNULL(DeliveryRun.Description, '') END
+    FROM SalesOrderBulkSlipDelivRun
+    INNER JOIN DeliveryRun ON DeliveryRun.ID = SalesOrderBulkSlipDelivRun.DeliveryRunID
+    WHERE SalesOrderBulkSlipDelivRun.SalesOrderBulkSlipID = @SalesOrderBulkSlipID
+    RETURN ISNULL(@Runs, '')
+END
+GO
+-- Products (shared with warehouse): a product's shelf life in days, its ShelfLifeInterval counted in the INTERVAL row's unit
+-- (NumField1 an EnumIntervalType: day 1, week 7, month 30, year 365 days); 0 when it has none.
+CREATE FUNCTION [dbo].[GetProductShelfLifeDays] (@ProductID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @Days INT
+    SELECT @Days = Product.ShelfLifeInterval * CASE P_Interval.NumField1 WHEN 1 THEN 1 WHEN 2 THEN 7 WHEN 3 THEN 30 WHEN 4 THEN 365 ELSE 0 END
+    FROM Product
+    LEFT JOIN Param AS P_Interval ON P_Interval.ID = Product.ShelfLifeIntervalID
+    WHERE Product.ID = @ProductID
+    RETURN ISNULL(@Days, 0)
+END
+GO
+-- Pick bins (shared with warehouse): the stock of a product in a warehouse that a pick on @PickDate may take, one row a bin
+-- batch (ID the WMS_ProdWHBatchBin row): its loose stock with PackageID 0, and each undespatched package in the bin with its
+-- own PackageID and quantity; rows with no stock are left out. @PrincipalID -1 takes every principal's stock, @SerialBatchID 0
+-- every batch. BarredFlag and AccessRating come from the bin's access rating (BIN_ACCESS: FlagField1, NumField1); PickRating
+-- puts pick faces first, then stock that covers @Quantity alone. ShelfLifeRemainingPerc is the use-by date's share of the
+-- product's shelf life left on @PickDate, worked out when asked (@CalcShelfLifePerc 1) or when @MinShelfLifePerc keeps
+-- out stock below it (stock with no use-by date or no shelf life stays).
+CREATE FUNCTION [dbo].[GetPickBins] (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @Quantity DECIMAL(18,6),
+    @SerialBatchID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Stock.ID, Stock.ProductID, Stock.PrincipalID, Stock.WarehouseID, Stock.BinLocationID, Stock.PackageID, Stock.PalletNo,
+        Stock.Serial_Batch, Stock.GradeID, Stock.SOHQty, Stock.ReservedQty, Stock.UseByDate, Stock.MfgDate, Stock.LastReceiptDate,
+        Stock.ProdWHBatchID, Stock.BarredFlag, Stock.AccessRating,
+        Stock.PickfaceFlag * 2 + CASE WHEN Stock.SOHQty - Stock.ReservedQty >= @Quantity THEN 1 ELSE 0 END AS PickRating,
+        Stock.ProductShelfLifeInDays,
+        CASE WHEN (@CalcShelfLifePerc = 1 OR @MinShelfLifePerc > 0) AND Stock.UseByDate IS NOT NULL AND Stock.ProductShelfLifeInDays > 0
+             THEN CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) ELSE 0 END AS ShelfLifeRemainingPerc
+    FROM (
+        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
+            0 AS PackageID, '' AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
+            BatchBin.SOHQty - ISNULL((SELECT SUM(WMS_PackageLine.Quantity) FROM WMS_PackageLine
+                INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID
+                WHERE WMS_Package.IsDespatched = 0 AND WMS_Package.WarehouseID = BatchBin.WarehouseID
+                AND WMS_Package.BinLocationID = BatchBin.BinLocationID AND WMS_PackageLine.ProductID = BatchBin.ProductID
+                AND ISNULL(WMS_PackageLine.SerialBatch, '') = BatchBin.Serial_Batch AND WMS_PackageLine.GradeID = BatchBin.GradeID), 0) AS SOHQty,
+            BatchBin.ReservedQty, BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
+            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
+                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
+                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
+            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
+            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
+        FROM WMS_ProdWHBatchBin AS BatchBin
+        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
+        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
+        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
+        UNION ALL
+        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
+            WMS_Package.ID AS PackageID, ISNULL(WMS_Package.PalletNo, '') AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
+            WMS_PackageLine.Quantity AS SOHQty, CASE WHEN WMS_Package.IsReserved = 1 THEN WMS_PackageLine.Quantity ELSE 0 END AS ReservedQty,
+            BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
+            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
+                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
+                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
+            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
+            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
+        FROM WMS_PackageLine
+        INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID AND WMS_Package.IsDespatched = 0
+        INNER JOIN WMS_ProdWHBatchBin AS BatchBin ON BatchBin.WarehouseID = WMS_Package.WarehouseID AND BatchBin.BinLocationID = WMS_Package.BinLocationID
+            AND BatchBin.ProductID = WMS_PackageLine.ProductID AND BatchBin.Serial_Batch = ISNULL(WMS_PackageLine.SerialBatch, '') AND BatchBin.GradeID = WMS_PackageLine.GradeID
+        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
+        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
+        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
+    ) AS Stock
+    WHERE Stock.SOHQty <> 0
+    AND (@SerialBatchID = 0 OR Stock.ProdWHBatchID = @SerialBatchID)
+    AND (@MinShelfLifePerc = 0 OR Stock.UseByDate IS NULL OR Stock.ProductShelfLifeInDays = 0
+         OR CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) >= @MinShelfLifePerc)
+)
+GO
+-- Sales orders: prices each line of an order again from its quantity (shipped with @UseShippedQty 1, else ordered), unit price,
+-- discount and tax rate, as clsSalesOrder.CalculateOrderLine does, and sums the lines and extra charges into the order's totals.
+CREATE PROCEDURE [dbo].[PDA_UpdateSalesOrderPriceDetails] @SalesOrderID INT, @UseShippedQty INT = 1
+AS
+BEGIN
+    UPDATE SalesOrderLine
+    SET LineExtension = ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2)
+        - ROUND(ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2) * DiscPercentage / 100, 2),
+        DiscountAmount = ROUND(ROUND(CASE WHEN @UseShippedQty = 1 THEN QtyShipped ELSE QtyOrdered END * UnitPrice, 2) * DiscPercentage / 100, 2)
+    WHERE SalesOrderID = @SalesOrderID
+    UPDATE SalesOrderLine
+    SET Tax = ROUND(LineExtension * TaxRate / 100, 2),
+        LineTotal = LineExtension + ROUND(LineExtension * TaxRate / 100, 2)
+    WHERE SalesOrderID = @SalesOrderID
+    UPDATE SalesOrder
+    SET SubTotal = ISNULL((SELECT SUM(SalesOrderLine.LineExtension) FROM SalesOrderLine WHERE SalesOrderLine.SalesOrderID = @SalesOrderID), 0),
+        TotalExtraCharges = ISNULL((SELECT SUM(SalesOrderExtraCharge.ChargeTotal) FROM SalesOrderExtraCharge WHERE SalesOrderExtraCharge.SalesOrderID = @SalesOrderID), 0),
+        Tax = ISNULL((SELECT SUM(SalesOrderLine.Tax) FROM SalesOrderLine WHERE SalesOrderLine.SalesOrderID = @SalesOrderID), 0)
+            + ISNULL((SELECT SUM(SalesOrderExtraCharge.Tax) FROM SalesOrderExtraCharge WHERE SalesOrderExtraCharge.SalesOrderID = @SalesOrderID), 0)
+    WHERE ID = @SalesOrderID
+    UPDATE SalesOrder
+    SET TotalAmount = SubTotal + Tax + TotalExtraCharges
+    WHERE ID = @SalesOrderID
+END
+GO
+-- Sales orders: a despatched order whose destination is one of the company's warehouses (WMS_Warehouse.SenderReceiverID) gets,
+-- once, a stock-transfer purchase order into that warehouse (PURCHASE_ORDER_TYPE 3, status Entered) that carries its number,
+-- SalesOrderID, instructions and notes, from the selling warehouse and for the customer's principal, with a line for each shipped
+-- line at its price; the lines go on order in the receiving warehouse. Credit notes and orders to other destinations get none.
+CREATE PROCEDURE [dbo].[CreateReplenishPurchaseOrder] @SalesOrderID INT
+AS
+BEGIN
+    DECLARE @WarehouseID INT
+    DECLARE @PrincipalID INT
+    DECLARE @PurchaseOrderID INT
+    SELECT @WarehouseID = WMS_Warehouse.ID,
+        @PrincipalID = ISNULL((SELECT MIN(WMS_Principal.ID) FROM WMS_Principal WHERE WMS_Principal.CustomerID = SalesOrder.CustomerID AND SalesOrder.CustomerID > 0), 0)
+    FROM SalesOrder
+    INNER JOIN WMS_Warehouse ON WMS_Warehouse.SenderReceiverID = SalesOrder.DestinationID
+    WHERE SalesOrder.ID = @SalesOrderID AND SalesOrder.DestinationID > 0 AND SalesOrder.IsCreditNote = 0
+    IF @WarehouseID IS NULL RETURN
+    IF EXISTS (SELECT ID FROM PurchaseOrder WHERE SalesOrderID = @SalesOrderID) RETURN
+    IF NOT EXISTS (SELECT ID FROM SalesOrderLine WHERE SalesOrderID = @SalesOrderID AND QtyShipped > 0) RETURN
+    INSERT INTO PurchaseOrder (OrderNo, BackOrderNo, PrincipalID, SupplierSenderReceiverID, WarehouseID, OrderDate, DateWanted, DateCreated,
+        LastUpdated, Reference, OrderTypeID, StatusID, SalesOrderID, Instructions, OrderNotes, ExpectedCartons, CurrencyID, BuyExchangeRate, BuyExchangeRateOrig)
+    SELECT SalesOrder.OrderNo, SalesOrder.BackOrderNo, @PrincipalID,
+        ISNULL((SELECT Seller.SenderReceiverID FROM WMS_Warehouse AS Seller WHERE Seller.ID = SalesOrder.WarehouseID), 0), @WarehouseID,
+        GETDATE(), GETDATE(), GETDATE(), GETDATE(), SalesOrder.OrderNo,
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_TYPE' AND NumField1 = 3), 0),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0),
+        SalesOrder.ID, SalesOrder.Instructions, SalesOrder.Notes, SalesOrder.TotalCartons, SalesOrder.CurrencyID, 1, 1
+    FROM SalesOrder
+    WHERE SalesOrder.ID = @SalesOrderID
+    SET @PurchaseOrderID = @@IDENTITY
+    INSERT INTO PurchaseOrderLine (PurchaseOrderID, ProductID, ProductUOMID, QtyOrdered, SOHQtyOrdered, QtyBackOrder, UnitCost, OrigUnitCost,
+        LocalUnitCost, LineExtendedCost, LocalExtendedCost, TaxID, Tax, LineTotal, SalesOrderID, OriginalDate)
+    SELECT @PurchaseOrderID, ProductID, ProductUOMID, QtyShipped, SOHQtyShipped, QtyShipped, UnitPrice, UnitPrice,
+        UnitPrice, LineExtension, LineExtension, TaxID, Tax, LineTotal, SalesOrderID, GETDATE()
+    FROM SalesOrderLine
+    WHERE SalesOrderID = @SalesOrderID AND QtyShipped > 0
+    ORDER BY ID
+    UPDATE PurchaseOrder
+    SET SubTotal = ISNULL((SELECT SUM(LineExtendedCost) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0),
+        Tax = ISNULL((SELECT SUM(PurchaseOrderLine.Tax) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0),
+        TotalAmount = ISNULL((SELECT SUM(LineTotal) FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID), 0)
+    WHERE ID = @PurchaseOrderID
+    UPDATE PurchaseOrder
+    SET LocalSubTotal = SubTotal, LocalTax = Tax, LocalTotalAmount = TotalAmount
+    WHERE ID = @PurchaseOrderID
+    UPDATE WMS_ProdWH
+    SET OnOrderQty = OnOrderQty + ISNULL((SELECT SUM(PurchaseOrderLine.SOHQtyOrdered) FROM PurchaseOrderLine
+                                          WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID AND PurchaseOrderLine.ProductID = WMS_ProdWH.ProductID), 0)
+    WHERE WMS_ProdWH.WarehouseID = @WarehouseID AND WMS_ProdWH.PrincipalID = @PrincipalID
+    AND WMS_ProdWH.ProductID IN (SELECT ProductID FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID)
+END
+GO
 -- POS: the activity log of the tills (POSActivityID an EnumPOSActivityLog), the screens' controls (click functions,
 -- functions, grids, images, labels, text boxes, tree lists, each on a POSGroup), products and their groups, parked
 -- sales and the terminal groups.
@@ -10991,6 +11176,7 @@ CREATE TABLE [SalesOrderBulkSlip] (
     [SlipNumber] NVARCHAR(255) NULL,
     [DateCreated] DATETIME NULL,
     [CreatedByID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
     [CustomerID] INT NOT NULL DEFAULT 0,
     [DateWanted] DATETIME NULL,
     [WarehouseID] INT NOT NULL DEFAULT 0,
@@ -11321,6 +11507,217 @@ CREATE TABLE [ServerQueue] (
     [PrinterAreaID] INT NOT NULL DEFAULT 0
 )
 GO
+-- Work a handheld leaves for the server queue (clsServerQueue), one set a queued document, removed once processed: a customer
+-- order's pick (header, scanned batches with their bins, charges, shipments and traced-out serials), a stock order's receipt
+-- (header, batches, charges), a bulk pick slip's pick (header and batches), a manifest's label check, and a purchase order's
+-- receipt (header, with OrderNo set for an order made on the handheld, and its scanned bin lines, PurchaseOrderLineID 0 for a
+-- product the order did not have); and the customer orders whose pick a handheld must take again.
+CREATE TABLE [ServerCustomerOrderPick] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0,
+    [LogWhen] DATETIME NULL
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [StockBinLocationID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedFlag] INT NOT NULL DEFAULT 0,
+    [ScannedFlag] INT NOT NULL DEFAULT 0,
+    [CreateSerial] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0,
+    [ChargeAccountID] INT NOT NULL DEFAULT 0,
+    [CalculateAccountID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickShipment] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+CREATE TABLE [ServerCustomerOrderPickTraceOut] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [CustomerOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [AuthorisedUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceipt] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [IsNew] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NULL,
+    [DeliveryDocketNo] NVARCHAR(255) NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceiptBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [QtyOrdered] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [SOHQtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ScannedFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerStockOrderReceiptCharges] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [ChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [ChargeUOMID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderBulkPick] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkPickSlipID] INT NOT NULL DEFAULT 0,
+    [DispatchBinID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerCustomerOrderBulkPickBatches] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkPickSlipID] INT NOT NULL DEFAULT 0,
+    [CNItemLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [ProductUOMID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [StockBinLocationID] INT NOT NULL DEFAULT 0,
+    [DestinationID] INT NOT NULL DEFAULT 0,
+    [PackageID] INT NOT NULL DEFAULT 0,
+    [QtyPicked] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [QtyShipped] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [PickedFlag] INT NOT NULL DEFAULT 0,
+    [CrossDockFlag] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerLabelVerification] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [BulkSlipID] INT NOT NULL DEFAULT 0,
+    [ManifestID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerPurchaseOrder] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [OrderNo] NVARCHAR(255) NULL,
+    [BackOrderNo] NVARCHAR(255) NULL,
+    [OrderDate] DATETIME NULL,
+    [DateWanted] DATETIME NULL,
+    [AllowBackOrderFlag] INT NOT NULL DEFAULT 0,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [Reference] NVARCHAR(255) NOT NULL DEFAULT '',
+    [DeliveryDocketNo] NVARCHAR(255) NOT NULL DEFAULT '',
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [ReceiptDate] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [ServerPurchaseOrderBinLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PurchaseOrderID] INT NOT NULL DEFAULT 0,
+    [PurchaseOrderLineID] INT NOT NULL DEFAULT 0,
+    [ProductID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NOT NULL DEFAULT '',
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0,
+    [BinLocationID] INT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [QtyReceived] DECIMAL(18,6) NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PDA_RepickQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [CustomerOrderID] INT NOT NULL DEFAULT 0,
+    [WhenLogged] DATETIME NULL
+)
+GO
+-- Server queue: a purchase order made on a handheld, from its principal, warehouse, supplier, reference, user and delivery docket;
+-- status Entered, its number and lines follow from the queue.
+CREATE PROCEDURE [dbo].[InsertPurchaseOrder] @PrincipalID INT, @WarehouseID INT, @SupplierID INT, @Reference NVARCHAR(255), @UserID INT, @DeliveryDocketNo NVARCHAR(255)
+AS
+BEGIN
+    INSERT INTO PurchaseOrder (PrincipalID, WarehouseID, SupplierID, Reference, DeliveryDocketNo, EnteredByID, LastUpdatedByID, OrderDate, DateCreated, LastUpdated, StatusID, BuyExchangeRate, BuyExchangeRateOrig)
+    VALUES (@PrincipalID, @WarehouseID, @SupplierID, ISNULL(@Reference, ''), @UserID, @UserID, @UserID, GETDATE(), GETDATE(), GETDATE(),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0), 1, 1)
+END
+GO
+-- Server queue: a scanned bin line of a purchase order's receipt. With @PurchaseOrderLineID 0 the product gets a new line on the
+-- order (in the product's unit @UOMID, ordered as received); the line takes the received quantity, in stock units too, and a
+-- batch detail for the serial or batch, grade, use-by date and bin (no package: the caller passes @PackageID 0), its quantity held as scanned (PDAQtyReceived) when the
+-- receipt is the whole order (@IsReceiptAll 1), else received.
+CREATE PROCEDURE [dbo].[SavePurchaseOrderBinLine] @PurchaseOrderID INT, @PurchaseOrderLineID INT, @ProductID INT, @SerialBatch NVARCHAR(255),
+    @QtyReceived DECIMAL(18,6), @UOMID INT, @GradeID INT, @UseByDate DATETIME, @BinLocationID INT, @PackageID INT = 0, @IsReceiptAll INT = 0
+AS
+BEGIN
+    DECLARE @LineID INT
+    DECLARE @ProductUOMID INT
+    DECLARE @ConversionQty DECIMAL(18,6)
+    SET @LineID = @PurchaseOrderLineID
+    SELECT @ProductUOMID = ID, @ConversionQty = ConversionQty FROM ProdAltUOM WHERE ProductID = @ProductID AND (UOMID = @UOMID OR ID = @UOMID)
+    IF @ProductUOMID IS NULL SET @ProductUOMID = @UOMID
+    IF @ConversionQty IS NULL OR @ConversionQty = 0 SET @ConversionQty = 1
+    IF @LineID <= 0
+    BEGIN
+        INSERT INTO PurchaseOrderLine (PurchaseOrderID, ProductID, ProductUOMID, QtyOrdered, SOHQtyOrdered, OriginalDate,
+            LineNumber)
+        VALUES (@PurchaseOrderID, @ProductID, @ProductUOMID, @QtyReceived, @QtyReceived * @ConversionQty, GETDATE(),
+            CAST(ISNULL((SELECT COUNT(ID) FROM PurchaseOrderLine WHERE PurchaseOrderID = @PurchaseOrderID), 0) + 1 AS NVARCHAR(50)))
+        SET @LineID = @@IDENTITY
+    END
+    UPDATE PurchaseOrderLine
+    SET QtyReceived = QtyReceived + @QtyReceived, SOHQtyReceived = SOHQtyReceived + @QtyReceived * @ConversionQty
+    WHERE ID = @LineID
+    INSERT INTO PurchaseOrderBatchDetail (PurchaseOrderID, PurchaseOrderLineID, SerialBatch, UseByDate, GradeID, BinLocationID,
+        QtyOrdered, SOHQtyOrdered, QtyReceived, SOHQtyReceived, PDAQtyReceived)
+    VALUES (@PurchaseOrderID, @LineID, ISNULL(@SerialBatch, ''), @UseByDate, @GradeID, @BinLocationID, @QtyReceived, @QtyReceived * @ConversionQty,
+        CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived END, CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived * @ConversionQty END,
+        CASE WHEN @IsReceiptAll = 1 THEN @QtyReceived ELSE 0 END)
+END
+GO
 -- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'ENT', 'Entered', 1)
 GO
@@ -11365,6 +11762,12 @@ GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseCreditExtraCharge', 'SELECT [PurchaseCreditExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseCreditExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseCreditExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseCreditExtraCharges].[PurchaseCreditID] = %PurchaseCreditID% ORDER BY [PurchaseCreditExtraCharges].[ChargePriority], [PurchaseCreditExtraCharges].[ID]', '', 'Purchase credit extra charges')
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderExtraCharges', 'SELECT [PurchaseOrderExtraCharges].*, ISNULL([ExtraCharge_ML].[Code], [ExtraCharge].[Code]) AS [ChargeCode], ISNULL([ExtraCharge_ML].[Description], [ExtraCharge].[Description]) AS [ChargeDesc] FROM [PurchaseOrderExtraCharges] LEFT JOIN [ExtraCharge] ON [ExtraCharge].[ID] = [PurchaseOrderExtraCharges].[ChargeID] LEFT JOIN [ExtraCharge_ML] ON [ExtraCharge_ML].[ExtraChargeID] = [ExtraCharge].[ID] AND [ExtraCharge_ML].[LanguageID] = %LangID% WHERE [PurchaseOrderExtraCharges].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderExtraCharges].[ChargePriority], [PurchaseOrderExtraCharges].[ID]', '', 'Purchase order extra charges')
+GO
+-- Bulk pick slips: the lines of the orders about to go on a slip (%SalesOrderIDs%, %CustomerOrderIDs%) whose product the
+-- orders together need more of, in stock units, than the warehouse (and, for customer orders, the principal) has free to pick.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdSalesPickPrompt', 'SELECT [SalesOrder].[ID] AS [SalesOrderID], [SalesOrder].[OrderNo], [SalesOrder].[BackOrderNo], [SalesOrderLine].[ID] AS [SalesOrderLineID], [SalesOrderLine].[LineNumber], [SalesOrderLine].[ProductID], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc], [SalesOrderLine].[WarehouseID], [SalesOrderLine].[SOHQtyOrdered] AS [SOHQtyRequired], [Needed].[TotalSOHQtyRequired], ISNULL([Stock].[SOHQty], 0) - ISNULL([Stock].[ReservedQty], 0) AS [SOHQtyAvailable] FROM [SalesOrderLine] INNER JOIN [SalesOrder] ON [SalesOrder].[ID] = [SalesOrderLine].[SalesOrderID] INNER JOIN (SELECT [ProductID], [WarehouseID], SUM([SOHQtyOrdered]) AS [TotalSOHQtyRequired] FROM [SalesOrderLine] WHERE [SalesOrderID] IN (%SalesOrderIDs%) GROUP BY [ProductID], [WarehouseID]) AS [Needed] ON [Needed].[ProductID] = [SalesOrderLine].[ProductID] AND [Needed].[WarehouseID] = [SalesOrderLine].[WarehouseID] LEFT JOIN (SELECT [ProductID], [WarehouseID], SUM([SOHQty]) AS [SOHQty], SUM([ReservedQty]) AS [ReservedQty] FROM [WMS_ProdWH] GROUP BY [ProductID], [WarehouseID]) AS [Stock] ON [Stock].[ProductID] = [SalesOrderLine].[ProductID] AND [Stock].[WarehouseID] = [SalesOrderLine].[WarehouseID] INNER JOIN [Product] ON [Product].[ID] = [SalesOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% WHERE [SalesOrderLine].[SalesOrderID] IN (%SalesOrderIDs%) AND [Product].[NonInventoryItem] = 0 AND [Needed].[TotalSOHQtyRequired] > ISNULL([Stock].[SOHQty], 0) - ISNULL([Stock].[ReservedQty], 0) ORDER BY [SalesOrder].[OrderNo], [SalesOrder].[BackOrderNo], [SalesOrderLine].[ID]', '', 'Orders short of stock')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdCustmerOrderPickPrompt', 'SELECT [CustomerOrder].[ID] AS [CustomerOrderID], [CustomerOrder].[OrderNo], [CustomerOrder].[BackOrderNo], [CustomerOrderLine].[ID] AS [CustomerOrderLineID], [CustomerOrderLine].[LineNumber], [CustomerOrderLine].[ProductID], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc], [CustomerOrder].[WarehouseID], [CustomerOrderLine].[SOHQuantity] AS [SOHQtyRequired], [Needed].[TotalSOHQtyRequired], ISNULL([WMS_ProdWH].[SOHQty], 0) - ISNULL([WMS_ProdWH].[ReservedQty], 0) AS [SOHQtyAvailable] FROM [CustomerOrderLine] INNER JOIN [CustomerOrder] ON [CustomerOrder].[ID] = [CustomerOrderLine].[CustomerOrderID] INNER JOIN (SELECT [CustomerOrderLine].[ProductID], [CustomerOrder].[WarehouseID], [CustomerOrder].[PrincipalID], SUM([CustomerOrderLine].[SOHQuantity]) AS [TotalSOHQtyRequired] FROM [CustomerOrderLine] INNER JOIN [CustomerOrder] ON [CustomerOrder].[ID] = [CustomerOrderLine].[CustomerOrderID] WHERE [CustomerOrderLine].[CustomerOrderID] IN (%CustomerOrderIDs%) GROUP BY [CustomerOrderLine].[ProductID], [CustomerOrder].[WarehouseID], [CustomerOrder].[PrincipalID]) AS [Needed] ON [Needed].[ProductID] = [CustomerOrderLine].[ProductID] AND [Needed].[WarehouseID] = [CustomerOrder].[WarehouseID] AND [Needed].[PrincipalID] = [CustomerOrder].[PrincipalID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[ProductID] = [CustomerOrderLine].[ProductID] AND [WMS_ProdWH].[WarehouseID] = [CustomerOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [CustomerOrder].[PrincipalID] INNER JOIN [Product] ON [Product].[ID] = [CustomerOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% WHERE [CustomerOrderLine].[CustomerOrderID] IN (%CustomerOrderIDs%) AND [Product].[NonInventoryItem] = 0 AND [Needed].[TotalSOHQtyRequired] > ISNULL([WMS_ProdWH].[SOHQty], 0) - ISNULL([WMS_ProdWH].[ReservedQty], 0) ORDER BY [CustomerOrder].[OrderNo], [CustomerOrder].[BackOrderNo], [CustomerOrderLine].[ID]', '', 'Orders short of stock')
 GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)

@@ -2,9 +2,9 @@
 ' IF ... [ELSE ...] and BEGIN ... END for the command to choose a branch, and rewrites, in each statement, only what
 ' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM or with a join, IDENTITY columns, date parts,
 ' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, SYS.TABLES, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
-' list, + joining text, UPDATE ... FROM that names its target again, with a join, only an alias or an alias as its target,
+' list, + joining text, UPDATE ... SET [T.]c ... FROM and DELETE a FROM that name the target in the FROM (by the table or an alias),
 ' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
-' CROSS / OUTER APPLY, FOR XML PATH(''), variables set inside a statement, the database's functions and EXEC of its
+' CROSS / OUTER APPLY, FOR XML PATH(''), STRING_AGG ... WITHIN GROUP, WHILE and cursors, variables set inside a statement, the database's functions and EXEC of its
 ' procedures (TSqlRoutines)). SQLite runs the result.
 
 Friend Enum TokenKind
@@ -52,6 +52,10 @@ Friend Enum StatementKind
     [Return]
     ''' <summary>A statement whose RETURNING rows go into a table (Routine: INSERT INTO table [(columns)]).</summary>
     OutputInto
+    ''' <summary>WHILE condition body: ThenPart runs while the condition (Sql) gives 1.</summary>
+    [While]
+    ''' <summary>A cursor's DECLARE (Sql: its SELECT), OPEN, FETCH [NEXT] (Variables: INTO), CLOSE or DEALLOCATE (Routine), of Cursor.</summary>
+    Cursor
 End Enum
 
 ''' <summary>One statement of a batch: SQL for SQLite, or a variable step the command does itself.</summary>
@@ -66,18 +70,32 @@ Friend Class TSqlStatement
     ''' <summary>For EXEC: the procedure's name and the arguments given.</summary>
     Public Routine As String
     Public Arguments As New List(Of TSqlArgument)
+    ''' <summary>For a cursor's statements: the cursor's name.</summary>
+    Public Cursor As String
+    ''' <summary>
+    ''' For a SELECT, each item of its list: the T-SQL type SQL Server gives it where SQLite's result carries none
+    ''' (CAST or CONVERT to a type; "@function F" for the database's function F; "@probe k" for ISNULL of a column,
+    ''' whose declared type is column k of TypeProbe), "*" for a star, else Nothing. Nothing where no item has one.
+    ''' </summary>
+    Public ColumnTypes As List(Of String)
+    ''' <summary>SELECT of the columns that ISNULL items take their type from, over the statement's FROM, with no rows.</summary>
+    Public TypeProbe As String
 End Class
 
 Friend Module TSqlBatch
 
     Private ReadOnly _StatementWords As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "EXEC", "EXECUTE",
-                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH", "RETURN", "RAISERROR"}
+                                                    "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "WITH", "RETURN", "RAISERROR", "WHILE", "FETCH"}
+    ''' <summary>Words that start a cursor's statement where a cursor's name follows them.</summary>
+    Private ReadOnly _CursorWords As String() = {"OPEN", "CLOSE", "DEALLOCATE"}
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
     Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
     Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
     ''' <summary>SQL Server's own @@ functions; any other @@name is a variable of the batch.</summary>
     Private ReadOnly _SystemVariables As String() = {"IDENTITY", "ROWCOUNT", "ERROR", "TRANCOUNT", "VERSION", "SERVERNAME", "SPID",
-                                                     "FETCH_STATUS", "DATEFIRST", "LANGUAGE", "LANGID", "NESTLEVEL", "PROCID", "DBTS"}
+                                                     "DATEFIRST", "LANGUAGE", "LANGID", "NESTLEVEL", "PROCID", "DBTS"}
+    ''' <summary>@@FETCH_STATUS: a variable of the batch (as @@X of the batch's own), which each FETCH sets.</summary>
+    Friend Const FetchStatus As String = "@__FETCH_STATUS"
 
     ''' <summary>
     ''' Reads a T-SQL batch into the statements to run, each rewritten for SQLite. A batch that creates a
@@ -134,7 +152,7 @@ Friend Module TSqlBatch
         While i < lst.Count
             Dim tok = lst(i)
             If iDepth = 0 AndAlso iCase = 0 Then
-                If tok.IsWord("IF") Then
+                If tok.IsWord("IF", "WHILE") Then
                     AddStatements(lstResult, lstPlain)
                     lstResult.Add(ParseIf(lst, i))
                     Continue While
@@ -170,9 +188,9 @@ Friend Module TSqlBatch
         lstPlain.Clear()
     End Sub
 
-    ''' <summary>IF condition body [ELSE body], from the IF at i; the command evaluates the condition on SQLite.</summary>
+    ''' <summary>IF condition body [ELSE body] or WHILE condition body, from the IF or WHILE at i; the command evaluates the condition on SQLite.</summary>
     Private Function ParseIf(lst As List(Of Token), ByRef i As Integer) As TSqlStatement
-        Dim st As New TSqlStatement With {.Kind = StatementKind.IfElse}
+        Dim st As New TSqlStatement With {.Kind = If(lst(i).IsWord("WHILE"), StatementKind.While, StatementKind.IfElse)}
         i += 1
         ' The condition runs to the BEGIN or the first statement outside parentheses.
         Dim iCondition As Integer = i
@@ -185,6 +203,7 @@ Friend Module TSqlBatch
         End While
         st.Sql = "SELECT CASE WHEN " & Rewrite(lst.GetRange(iCondition, i - iCondition)) & " THEN 1 ELSE 0 END"
         st.ThenPart = ParseBody(lst, i)
+        If st.Kind = StatementKind.While Then Return st
         Dim iElse = NextSignificant(lst, i - 1)
         If iElse >= 0 AndAlso lst(iElse).IsWord("ELSE") Then
             i = iElse + 1
@@ -205,7 +224,7 @@ Friend Module TSqlBatch
             i += 1
             Return ParseBlock(lst, i, True)
         End If
-        If lst(iStart).IsWord("IF") Then Return New List(Of TSqlStatement) From {ParseIf(lst, i)}
+        If lst(iStart).IsWord("IF", "WHILE") Then Return New List(Of TSqlStatement) From {ParseIf(lst, i)}
 
         ' One statement: it ends where the batch's splitting starts the next, or at ELSE, END or IF.
         Dim iBound As Integer = lst.Count
@@ -338,7 +357,11 @@ Friend Module TSqlBatch
                 Continue For
             End If
 
-            If iDepth = 0 AndAlso tok.Kind = TokenKind.Word AndAlso tok.IsWord(_StatementWords) AndAlso sFirst <> "" Then
+            If iDepth = 0 AndAlso sFirst <> "" AndAlso IsCursorStatement(lstTokens, i) Then
+                lstResult.Add(lstCurrent)
+                lstCurrent = New List(Of Token)
+                sFirst = "" : bSeenSet = False : bSeenSelect = False : bSeenValues = False
+            ElseIf iDepth = 0 AndAlso tok.Kind = TokenKind.Word AndAlso tok.IsWord(_StatementWords) AndAlso sFirst <> "" Then
                 Dim bNew As Boolean = True
                 Dim sWord As String = tok.Text.ToUpperInvariant()
                 Select Case sWord
@@ -377,6 +400,14 @@ Friend Module TSqlBatch
         lstResult.Add(lstCurrent)
         lstResult.RemoveAll(Function(l) l.TrueForAll(Function(t) t.Kind = TokenKind.Space))
         Return lstResult
+    End Function
+
+    ''' <summary>OPEN, CLOSE or DEALLOCATE at i followed by a name (a cursor's), not by a keyword.</summary>
+    Private Function IsCursorStatement(lstTokens As List(Of Token), i As Integer) As Boolean
+        If Not lstTokens(i).IsWord(_CursorWords) Then Return False
+        Dim iName = NextSignificant(lstTokens, i)
+        Return iName >= 0 AndAlso (lstTokens(iName).Kind = TokenKind.Name OrElse
+                                   (lstTokens(iName).Kind = TokenKind.Word AndAlso Not lstTokens(iName).IsWord(_NotTerms) AndAlso Not lstTokens(iName).IsWord("ASC", "DESC")))
     End Function
 
     Private Function IsCommonTableExpression(lstTokens As List(Of Token), iWith As Integer) As Boolean
@@ -437,6 +468,13 @@ Friend Module TSqlBatch
                 st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = Rewrite(Tokenize("CREATE TABLE temp." & lstTokens(iTable).Text & " " & Join(lstTokens, iColumns, lstTokens.Count - 1)))})
                 Return st
             End If
+            Dim iCursor = NextSignificant(lstTokens, iTable)
+            If iCursor >= 0 AndAlso lstTokens(iCursor).IsWord("CURSOR") AndAlso Not lstTokens(iTable).Text.StartsWith("@") Then
+                ' DECLARE c CURSOR [options] FOR SELECT ...: OPEN runs the SELECT.
+                Dim iFor = lstTokens.FindIndex(iCursor, Function(t) t.IsWord("FOR"))
+                Return New TSqlStatement With {.Kind = StatementKind.Cursor, .Routine = "DECLARE", .Cursor = TSqlRoutines.PlainName(lstTokens(iTable).Text),
+                                               .Sql = Rewrite(lstTokens.GetRange(iFor + 1, lstTokens.Count - iFor - 1))}
+            End If
             st.Kind = StatementKind.DeclareVariables
             ' DECLARE @a type [= value] [, @b type [= value]] ...
             For Each lstPart In SplitTopLevel(lstTokens, iFirst + 1, lstTokens.Count - 1)
@@ -465,6 +503,24 @@ Friend Module TSqlBatch
         End If
 
         If tokFirst.IsWord("EXEC", "EXECUTE") Then Return TSqlRoutines.ExecStatement(lstTokens, iFirst)
+
+        If tokFirst.IsWord("FETCH") OrElse IsCursorStatement(lstTokens, iFirst) Then
+            ' OPEN c, CLOSE c, DEALLOCATE c, FETCH [NEXT] [FROM] c [INTO @a, @b, ...]
+            st.Kind = StatementKind.Cursor
+            st.Routine = tokFirst.Text.ToUpperInvariant()
+            Dim iName = NextSignificant(lstTokens, iFirst)
+            While lstTokens(iName).IsWord("NEXT", "FROM", "GLOBAL")
+                iName = NextSignificant(lstTokens, iName)
+            End While
+            st.Cursor = TSqlRoutines.PlainName(lstTokens(iName).Text)
+            Dim iInto = NextSignificant(lstTokens, iName)
+            If iInto >= 0 AndAlso lstTokens(iInto).IsWord("INTO") Then
+                For Each lstPart In SplitTopLevel(lstTokens, iInto + 1, lstTokens.Count - 1)
+                    st.Variables.Add(New KeyValuePair(Of String, String)(lstPart(NextSignificant(lstPart, -1)).Text, Nothing))
+                Next
+            End If
+            Return st
+        End If
 
         If tokFirst.IsWord("DROP") Then
             Dim stDrop = TSqlRoutines.DropStatement(lstTokens, iFirst)
@@ -514,7 +570,121 @@ Friend Module TSqlBatch
 
         st.Kind = StatementKind.Sql
         st.Sql = Rewrite(lstTokens)
+        If tokFirst.IsWord("SELECT", "WITH") Then ReadColumnTypes(lstTokens, st)
         Return st
+    End Function
+
+    ''' <summary>
+    ''' The types of the outer SELECT's items that SQL Server types and SQLite doesn't (TSqlStatement.ColumnTypes):
+    ''' SQLite gives an expression's value with no declared type, where SQL Server gives CAST's or CONVERT's type,
+    ''' a function's RETURNS type, and ISNULL its first argument's type.
+    ''' </summary>
+    Private Sub ReadColumnTypes(lst As List(Of Token), st As TSqlStatement)
+        Dim iSelect As Integer = -1, iDepth As Integer = 0
+        For j As Integer = 0 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsWord("SELECT") Then iSelect = j : Exit For
+        Next
+        If iSelect < 0 Then Exit Sub
+        Dim lstTypes As New List(Of String)
+        Dim lstProbe As New List(Of List(Of Token))
+        Dim iFrom As Integer = -1
+        Dim iItem = FirstSelectItem(lst, iSelect)
+        While iItem >= 0
+            Dim iEnd As Integer = lst.Count
+            Dim bMore As Boolean = False
+            iDepth = 0
+            For j As Integer = iItem To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth < 0 OrElse (iDepth = 0 AndAlso lst(j).IsWord(_SelectListEnds)) Then iEnd = j : Exit For
+                If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iEnd = j : bMore = True : Exit For
+            Next
+            lstTypes.Add(ItemType(lst.GetRange(iItem, iEnd - iItem), lstProbe))
+            If Not bMore Then
+                If iEnd < lst.Count AndAlso lst(iEnd).IsWord("FROM") Then iFrom = iEnd
+                Exit While
+            End If
+            iItem = NextSignificant(lst, iEnd)
+        End While
+        If lstTypes.TrueForAll(Function(s) s Is Nothing OrElse s = "*") Then Exit Sub
+        st.ColumnTypes = lstTypes
+        If lstProbe.Count = 0 Then Exit Sub
+        ' The probe's FROM runs to the statement's ORDER BY (which may name the list's aliases) or next SELECT.
+        Dim lstProbeSql As New List(Of Token) From {New Token(TokenKind.Word, "SELECT"), New Token(TokenKind.Space, " ")}
+        For k As Integer = 0 To lstProbe.Count - 1
+            If k > 0 Then lstProbeSql.Add(New Token(TokenKind.Symbol, ","))
+            lstProbeSql.AddRange(lstProbe(k))
+        Next
+        If iFrom >= 0 Then
+            Dim iTo As Integer = lst.Count
+            iDepth = 0
+            For j As Integer = iFrom To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord("ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION") Then iTo = j : Exit For
+            Next
+            lstProbeSql.Add(New Token(TokenKind.Space, " "))
+            lstProbeSql.AddRange(lst.GetRange(iFrom, iTo - iFrom))
+        End If
+        st.TypeProbe = Rewrite(lstProbeSql) & " LIMIT 0"
+    End Sub
+
+    ''' <summary>The type of one item of a SELECT list ([alias =] expression [[AS] alias]), as ColumnTypes holds it.</summary>
+    Private Function ItemType(lstItem As List(Of Token), lstProbe As List(Of List(Of Token))) As String
+        Dim iStart = NextSignificant(lstItem, -1)
+        If iStart < 0 Then Return Nothing
+        Dim iLast = PrevSignificant(lstItem, lstItem.Count)
+        If lstItem(iLast).IsSymbol("*") Then Return "*"
+        Dim iEquals = NextSignificant(lstItem, iStart)
+        If (lstItem(iStart).Kind = TokenKind.Name OrElse (lstItem(iStart).Kind = TokenKind.Word AndAlso Not lstItem(iStart).Text.StartsWith("@"))) AndAlso
+           iEquals >= 0 AndAlso lstItem(iEquals).IsSymbol("=") Then iStart = NextSignificant(lstItem, iEquals)
+        Dim iEnd = TermEnd(lstItem, iStart)
+        If iEnd < 0 Then Return Nothing
+        ' Nothing may follow the term but its alias.
+        Dim iAfter = NextSignificant(lstItem, iEnd)
+        If iAfter >= 0 AndAlso lstItem(iAfter).IsWord("AS") Then iAfter = NextSignificant(lstItem, iAfter)
+        If iAfter >= 0 AndAlso iAfter <> iLast Then Return Nothing
+        Return TermType(lstItem.GetRange(iStart, iEnd - iStart + 1), False, lstProbe)
+    End Function
+
+    ''' <summary>
+    ''' The type of a term: CAST's or CONVERT's type, a database function's, GETDATE's, ISNULL's first argument's and DATEADD's date's; of a
+    ''' column only as that argument (bColumn), for elsewhere SQLite gives a column's declared type itself.
+    ''' </summary>
+    Private Function TermType(lstTerm As List(Of Token), bColumn As Boolean, lstProbe As List(Of List(Of Token))) As String
+        Dim iFirst = NextSignificant(lstTerm, -1)
+        Dim iOpen = lstTerm.FindIndex(Function(t) t.IsSymbol("("))
+        If iOpen < 0 Then
+            If Not bColumn OrElse lstTerm(iFirst).Text.StartsWith("@") OrElse Not (lstTerm(iFirst).Kind = TokenKind.Name OrElse lstTerm(iFirst).Kind = TokenKind.Word) Then Return Nothing
+            lstProbe.Add(lstTerm)
+            Return "@probe " & (lstProbe.Count - 1)
+        End If
+        Dim iClose = MatchingParen(lstTerm, iOpen)
+        Dim lstArgs = SplitTopLevel(lstTerm, iOpen + 1, iClose - 1)
+        If lstTerm(iFirst).IsWord("CAST") Then
+            Dim lstArg = lstArgs(0)
+            Dim iAs = lstArg.FindLastIndex(Function(t) t.IsWord("AS"))
+            If iAs < 0 Then Return Nothing
+            Return lstArg(NextSignificant(lstArg, iAs)).Text
+        ElseIf lstTerm(iFirst).IsWord("CONVERT") Then
+            Return lstArgs(0)(NextSignificant(lstArgs(0), -1)).Text
+        ElseIf lstTerm(iFirst).IsWord("GETDATE") Then
+            Return "DATETIME"
+        ElseIf (lstTerm(iFirst).IsWord("ISNULL") AndAlso lstArgs.Count = 2) OrElse (lstTerm(iFirst).IsWord("DATEADD") AndAlso lstArgs.Count = 3) Then
+            ' ISNULL(x, y) and DATEADD(part, n, x) take x's type.
+            Dim lstArg = lstArgs(If(lstArgs.Count = 3, 2, 0))
+            Dim iArg = NextSignificant(lstArg, -1)
+            If iArg < 0 OrElse TermEnd(lstArg, iArg) <> PrevSignificant(lstArg, lstArg.Count) Then Return Nothing
+            Return TermType(lstArg.GetRange(iArg, lstArg.Count - iArg), True, lstProbe)
+        End If
+        Dim iDot = NextSignificant(lstTerm, iFirst)
+        If iDot >= 0 AndAlso lstTerm(iDot).IsSymbol(".") AndAlso TSqlRoutines.PlainName(lstTerm(iFirst).Text).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then
+            Dim iName = iFirst
+            Return "@function " & TSqlRoutines.ReadName(lstTerm, iName)
+        End If
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -558,16 +728,64 @@ Friend Module TSqlBatch
         Return st
     End Function
 
+    Private ReadOnly _FromEnds As String() = {"WHERE", "GROUP", "ORDER", "OPTION", "HAVING", "UNION"}
+    Private ReadOnly _NotAliases As String() = {"INNER", "LEFT", "RIGHT", "FULL", "OUTER", "CROSS", "JOIN", "ON", "WHERE", "GROUP", "ORDER", "OPTION", "HAVING", "UNION"}
+
     ''' <summary>
-    ''' UPDATE a SET [a.]c = x, ... FROM T [AS] a ... [WHERE ...]: the target is the alias of a table of the FROM,
-    ''' which SQLite's UPDATE can't name. So the new values are worked out for each row of T over the whole
-    ''' FROM, and set by rowid: UPDATE T SET c = __u.c1 FROM (SELECT a.rowid AS __rowid, x AS c1, ... FROM T [AS] a
-    ''' ... [WHERE ...]) AS __u WHERE T.rowid = __u.__rowid. True where it rewrote the statement.
+    ''' The row source that an UPDATE's or DELETE's target names in the FROM from iFrom, outside parentheses: the
+    ''' table whose alias it is (UPDATE a ... FROM T [AS] a), or the table itself, by its alias where it has one
+    ''' (UPDATE T ... FROM X JOIN T [AS] a). False where the FROM names it nowhere.
     ''' </summary>
-    Private Function RewriteUpdateOfAlias(lst As List(Of Token), iUpdate As Integer) As Boolean
+    Private Function FindTargetInFrom(lst As List(Of Token), iFrom As Integer, sTarget As String, ByRef sTable As String, ByRef sRef As String) As Boolean
+        Dim iDepth As Integer = 0
+        ' Parentheses around joins (FROM (T JOIN X ON c)) hide nothing; those of a subquery or a call do.
+        Dim stkCounted As New Stack(Of Boolean)
+        For j As Integer = iFrom + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then
+                Dim iBeforeParen = PrevSignificant(lst, j)
+                Dim iInside = NextSignificant(lst, j)
+                Dim bGroup As Boolean = iDepth = 0 AndAlso (lst(iBeforeParen).IsWord("FROM", "JOIN") OrElse lst(iBeforeParen).IsSymbol("(")) AndAlso
+                                        iInside >= 0 AndAlso Not lst(iInside).IsWord("SELECT", "WITH")
+                stkCounted.Push(Not bGroup)
+                If Not bGroup Then iDepth += 1
+            End If
+            If lst(j).IsSymbol(")") Then
+                If stkCounted.Count = 0 Then Exit For
+                If stkCounted.Pop() Then iDepth -= 1
+            End If
+            If iDepth < 0 OrElse (iDepth = 0 AndAlso lst(j).IsWord(_FromEnds)) Then Exit For
+            If iDepth <> 0 OrElse (lst(j).Kind <> TokenKind.Word AndAlso lst(j).Kind <> TokenKind.Name) Then Continue For
+            If Not String.Equals(TSqlRoutines.PlainName(lst(j).Text), sTarget, StringComparison.OrdinalIgnoreCase) Then Continue For
+            Dim iBefore = PrevSignificant(lst, j)
+            If lst(iBefore).IsWord("FROM", "JOIN") OrElse lst(iBefore).IsSymbol(",") OrElse lst(iBefore).IsSymbol("(") Then
+                sTable = lst(j).Text
+                sRef = sTable
+                Dim iAlias = NextSignificant(lst, j)
+                If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = NextSignificant(lst, iAlias)
+                If iAlias >= 0 AndAlso (lst(iAlias).Kind = TokenKind.Name OrElse (lst(iAlias).Kind = TokenKind.Word AndAlso Not lst(iAlias).IsWord(_NotAliases))) Then sRef = lst(iAlias).Text
+                Return True
+            End If
+            If lst(iBefore).IsWord("AS") Then iBefore = PrevSignificant(lst, iBefore)
+            If (lst(iBefore).Kind = TokenKind.Name OrElse lst(iBefore).Kind = TokenKind.Word) AndAlso Not lst(iBefore).IsWord(_NotTerms) Then
+                sTable = lst(iBefore).Text
+                sRef = lst(j).Text
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' UPDATE T SET [T.]c = x, ... FROM ... [WHERE ...]. SQLite's SET names a column alone, and its UPDATE ... FROM
+    ''' may not name the target again. So, where the FROM names the target (its alias, or the table itself), the new
+    ''' values are worked out for each row over the whole FROM and set by rowid:
+    ''' UPDATE T SET c = __u.[__value0] FROM (SELECT a.rowid AS __rowid, x AS [__value0], ... FROM ... T [AS] a ...
+    ''' [WHERE ...]) AS __u WHERE T.rowid = __u.__rowid. A FROM that leaves the target out is SQLite's own.
+    ''' </summary>
+    Private Sub RewriteUpdateFrom(lst As List(Of Token), iUpdate As Integer)
         Dim iTarget = NextSignificant(lst, iUpdate)
-        Dim iSet = NextSignificant(lst, iTarget)
-        If iTarget < 0 OrElse iSet < 0 OrElse Not lst(iSet).IsWord("SET") Then Return False
+        Dim iSet = If(iTarget >= 0, NextSignificant(lst, iTarget), -1)
+        If iSet < 0 OrElse Not lst(iSet).IsWord("SET") Then Exit Sub
         Dim sTarget As String = TSqlRoutines.PlainName(lst(iTarget).Text)
         Dim iFrom As Integer = -1, iDepth As Integer = 0
         For j As Integer = iSet + 1 To lst.Count - 1
@@ -575,23 +793,9 @@ Friend Module TSqlBatch
             If lst(j).IsSymbol(")") Then iDepth -= 1
             If iDepth = 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j : Exit For
         Next
-        If iFrom < 0 Then Return False
-        ' The table that the alias names, at the FROM's own depth.
-        Dim sTable As String = Nothing
-        iDepth = 0
-        For j As Integer = iFrom + 1 To lst.Count - 1
-            If lst(j).IsSymbol("(") Then iDepth += 1
-            If lst(j).IsSymbol(")") Then iDepth -= 1
-            If iDepth <> 0 OrElse Not String.Equals(TSqlRoutines.PlainName(lst(j).Text), sTarget, StringComparison.OrdinalIgnoreCase) Then Continue For
-            If lst(j).Kind <> TokenKind.Word AndAlso lst(j).Kind <> TokenKind.Name Then Continue For
-            Dim iTable = PrevSignificant(lst, j)
-            If lst(iTable).IsWord("AS") Then iTable = PrevSignificant(lst, iTable)
-            If (lst(iTable).Kind = TokenKind.Name OrElse lst(iTable).Kind = TokenKind.Word) AndAlso Not lst(iTable).IsWord(_NotTerms) AndAlso Not lst(iTable).IsWord("FROM") Then
-                sTable = lst(iTable).Text
-                Exit For
-            End If
-        Next
-        If sTable Is Nothing Then Return False
+        If iFrom < 0 Then Exit Sub
+        Dim sTable As String = Nothing, sRef As String = Nothing
+        If Not FindTargetInFrom(lst, iFrom, sTarget, sTable, sRef) Then Exit Sub
 
         Dim lstNew As New List(Of Token)
         Dim lstValues As New List(Of Token)
@@ -606,145 +810,31 @@ Friend Module TSqlBatch
             k += 1
         Next
         lstNew.InsertRange(0, Tokenize(" SET "))
-        lstNew.AddRange(Tokenize(" FROM (SELECT " & lst(iTarget).Text & ".rowid AS __rowid"))
+        lstNew.AddRange(Tokenize(" FROM (SELECT " & sRef & ".rowid AS __rowid"))
         lstNew.AddRange(lstValues)
         lstNew.AddRange(lst.GetRange(iFrom, lst.Count - iFrom))
         lstNew.AddRange(Tokenize(") AS __u WHERE " & sTable & ".rowid = __u.__rowid"))
         lst.RemoveRange(iTarget, lst.Count - iTarget)
         lst.Add(New Token(TokenKind.Name, sTable))
         lst.AddRange(lstNew)
-        Return True
-    End Function
-
-    ''' <summary>
-    ''' UPDATE T SET ... FROM [(]T [INNER|LEFT] JOIN X ON c ...[)] or FROM X [[INNER] JOIN Y ON d ...] [INNER] JOIN T ON c (X may be (SELECT ...) [AS] x): SQLite's UPDATE ... FROM
-    ''' may not name the target again, so T and its join words leave the FROM (which keeps X) and c joins the WHERE.
-    ''' </summary>
-    Private Sub RewriteUpdateFrom(lst As List(Of Token), iUpdate As Integer)
-        If RewriteUpdateOfAlias(lst, iUpdate) Then Exit Sub
-        Dim iTarget = NextSignificant(lst, iUpdate)
-        If iTarget < 0 Then Exit Sub
-        Dim sTarget As String = lst(iTarget).Text.Trim("["c, "]"c, """"c)
-        ' The FROM and WHERE outside parentheses.
-        Dim iFrom As Integer = -1, iWhere As Integer = -1, iDepth As Integer = 0
-        For j As Integer = iTarget + 1 To lst.Count - 1
-            If lst(j).IsSymbol("(") Then iDepth += 1
-            If lst(j).IsSymbol(")") Then iDepth -= 1
-            If iDepth = 0 AndAlso iFrom < 0 AndAlso lst(j).IsWord("FROM") Then iFrom = j
-            If iDepth = 0 AndAlso iFrom >= 0 AndAlso lst(j).IsWord("WHERE") Then iWhere = j : Exit For
-        Next
-        If iFrom < 0 Then Exit Sub
-        Dim iSource = NextSignificant(lst, iFrom)
-        ' FROM (T JOIN X ON c): the parentheses around the whole join go first.
-        If iSource >= 0 AndAlso lst(iSource).IsSymbol("(") AndAlso NextSignificant(lst, iSource) >= 0 AndAlso
-           String.Equals(lst(NextSignificant(lst, iSource)).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
-            Dim iClose = MatchingParen(lst, iSource)
-            If NextSignificant(lst, iClose) = iWhere Then
-                lst(iClose) = New Token(TokenKind.Space, " ")
-                lst(iSource) = New Token(TokenKind.Space, " ")
-                iSource = NextSignificant(lst, iFrom)
-            End If
-        End If
-        If iSource < 0 Then Exit Sub
-        ' FROM T [AS] a with no join: SQLite names the alias on the target instead (UPDATE T AS a SET ... WHERE).
-        If String.Equals(lst(iSource).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
-            Dim iAlias = NextSignificant(lst, iSource)
-            If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = NextSignificant(lst, iAlias)
-            If iAlias = iWhere Then
-                lst.RemoveRange(iFrom, iSource - iFrom + 1)
-                Exit Sub
-            End If
-            If (lst(iAlias).Kind = TokenKind.Word OrElse lst(iAlias).Kind = TokenKind.Name) AndAlso Not lst(iAlias).IsWord("INNER", "LEFT", "OUTER", "JOIN", "CROSS") AndAlso
-               NextSignificant(lst, iAlias) = iWhere Then
-                Dim sAlias As String = lst(iAlias).Text
-                lst.RemoveRange(iFrom, iAlias - iFrom + 1)
-                lst.Insert(iTarget + 1, New Token(TokenKind.Space, " AS " & sAlias & " "))
-                Exit Sub
-            End If
-        End If
-        Dim iCutFrom As Integer = iSource
-        ' FROM (SELECT ...) [AS] x JOIN T ON c: the derived table and its alias stand as X.
-        Dim iSourceEnd As Integer = iSource
-        If lst(iSource).IsSymbol("(") AndAlso MatchingParen(lst, iSource) > iSource Then
-            iSourceEnd = MatchingParen(lst, iSource)
-            Dim iAfter = NextSignificant(lst, iSourceEnd)
-            If iAfter >= 0 AndAlso lst(iAfter).IsWord("AS") Then iAfter = NextSignificant(lst, iAfter)
-            If iAfter >= 0 AndAlso (lst(iAfter).Kind = TokenKind.Word OrElse lst(iAfter).Kind = TokenKind.Name) AndAlso Not lst(iAfter).IsWord("INNER", "LEFT", "OUTER", "JOIN", "CROSS") Then iSourceEnd = iAfter
-        End If
-        Dim iJoin = NextSignificant(lst, iSourceEnd)
-        While iJoin >= 0 AndAlso lst(iJoin).IsWord("INNER", "LEFT", "OUTER")
-            iJoin = NextSignificant(lst, iJoin)
-        End While
-        If iJoin < 0 OrElse Not lst(iJoin).IsWord("JOIN") Then Exit Sub
-        If Not String.Equals(lst(iSource).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase) Then
-            ' FROM X [INNER] JOIN T ON c: T and its join words leave the FROM instead (which keeps X).
-            iCutFrom = NextSignificant(lst, iSourceEnd)
-            iJoin = NextSignificant(lst, iJoin)
-            ' FROM X JOIN Y ON c1 JOIN T ON c2: the joins before T's stay in the FROM.
-            While iJoin >= 0 AndAlso Not String.Equals(lst(iJoin).Text.Trim("["c, "]"c, """"c), sTarget, StringComparison.OrdinalIgnoreCase)
-                Dim iNext As Integer = -1, iJoinDepth As Integer = 0
-                For j As Integer = iJoin + 1 To If(iWhere >= 0, iWhere - 1, lst.Count - 1)
-                    If lst(j).IsSymbol("(") Then iJoinDepth += 1
-                    If lst(j).IsSymbol(")") Then iJoinDepth -= 1
-                    If iJoinDepth = 0 AndAlso lst(j).IsWord("INNER", "LEFT", "JOIN") Then iNext = j : Exit For
-                Next
-                If iNext < 0 Then Exit Sub
-                iCutFrom = iNext
-                iJoin = iNext
-                While iJoin >= 0 AndAlso lst(iJoin).IsWord("INNER", "LEFT", "OUTER")
-                    iJoin = NextSignificant(lst, iJoin)
-                End While
-                If iJoin < 0 OrElse Not lst(iJoin).IsWord("JOIN") Then Exit Sub
-                iJoin = NextSignificant(lst, iJoin)
-            End While
-            If iJoin < 0 Then Exit Sub
-            If NextSignificant(lst, iJoin) < 0 OrElse Not lst(NextSignificant(lst, iJoin)).IsWord("ON") Then Exit Sub
-        End If
-        ' The ON of that join runs to the next join word, the WHERE, or the end.
-        Dim iOn As Integer = -1, iOnEnd As Integer = If(iWhere >= 0, iWhere - 1, lst.Count - 1)
-        iDepth = 0
-        For j As Integer = iJoin + 1 To If(iWhere >= 0, iWhere - 1, lst.Count - 1)
-            If lst(j).IsSymbol("(") Then iDepth += 1
-            If lst(j).IsSymbol(")") Then iDepth -= 1
-            If iDepth = 0 AndAlso iOn < 0 AndAlso lst(j).IsWord("ON") Then iOn = j : Continue For
-            If iDepth = 0 AndAlso iOn >= 0 AndAlso lst(j).IsWord("INNER", "LEFT", "RIGHT", "CROSS", "JOIN", "FULL") Then iOnEnd = j - 1 : Exit For
-        Next
-        If iOn < 0 Then Exit Sub
-        Dim lstCondition As List(Of Token) = lst.GetRange(iOn + 1, iOnEnd - iOn)
-        If iWhere >= 0 Then
-            lstCondition.Insert(0, New Token(TokenKind.Symbol, "("))
-            lstCondition.Add(New Token(TokenKind.Symbol, ")"))
-            lstCondition.Add(New Token(TokenKind.Word, " AND "))
-            lst.InsertRange(iWhere + 1, lstCondition)
-            lst.RemoveRange(iOn, iOnEnd - iOn + 1)
-        Else
-            lst.RemoveRange(iOn, iOnEnd - iOn + 1)
-            lstCondition.Insert(0, New Token(TokenKind.Word, " WHERE "))
-            lstCondition.Add(New Token(TokenKind.Space, " "))
-            lst.InsertRange(iOn, lstCondition)
-        End If
-        lst.RemoveRange(iCutFrom, iJoin - iCutFrom + 1)
     End Sub
 
-    ''' <summary>Splits tokens iFrom..iTo at the commas outside parentheses.</summary>
     ''' <summary>
-    ''' DELETE a FROM T [a] JOIN X ON c WHERE w: SQLite's DELETE takes one table, so the rows go by
-    ''' rowid: DELETE FROM T WHERE rowid IN (SELECT a.rowid FROM T [a] JOIN X ON c WHERE w).
+    ''' DELETE a FROM ... T [AS] a ... [WHERE w] (or DELETE T FROM ... T [AS a] ...): SQLite's DELETE takes one table,
+    ''' so the rows go by rowid: DELETE FROM T WHERE rowid IN (SELECT a.rowid FROM ... [WHERE w]).
     ''' </summary>
     Private Sub RewriteDeleteFrom(lst As List(Of Token), iDelete As Integer)
         Dim iTarget = NextSignificant(lst, iDelete)
         If iTarget < 0 OrElse lst(iTarget).IsWord("FROM") OrElse Not (lst(iTarget).Kind = TokenKind.Name OrElse lst(iTarget).Kind = TokenKind.Word) Then Return
         Dim iFrom = NextSignificant(lst, iTarget)
         If iFrom < 0 OrElse Not lst(iFrom).IsWord("FROM") Then Return
-        Dim iTable = NextSignificant(lst, iFrom)
-        If iTable < 0 Then Return
-        Dim sTable As String = lst(iTable).Text
-        Dim sTarget As String = lst(iTarget).Text
+        Dim sTable As String = lst(iTarget).Text, sRef As String = lst(iTarget).Text
+        FindTargetInFrom(lst, iFrom, TSqlRoutines.PlainName(lst(iTarget).Text), sTable, sRef)
         Dim sRest As String = Join(lst, iFrom + 1, lst.Count - 1)
         lst.RemoveRange(iDelete, lst.Count - iDelete)
-        lst.AddRange(Tokenize("DELETE FROM " & sTable & " WHERE rowid IN (SELECT " & sTarget & ".rowid FROM " & sRest & ")"))
+        lst.AddRange(Tokenize("DELETE FROM " & sTable & " WHERE rowid IN (SELECT " & sRef & ".rowid FROM " & sRest & ")"))
     End Sub
-
+    ''' <summary>Splits tokens iFrom..iTo at the commas outside parentheses.</summary>
     Friend Function SplitTopLevel(lst As List(Of Token), iFrom As Integer, iTo As Integer) As List(Of List(Of Token))
         Dim lstResult As New List(Of List(Of Token))
         Dim lstPart As New List(Of Token)
@@ -819,6 +909,39 @@ Friend Module TSqlBatch
                     lst.RemoveRange(i, iNext - i + 1)
                 End If
                 Continue While
+            ElseIf tok.IsWord("STRING_AGG") AndAlso bCall Then
+                ' STRING_AGG(value, separator) [WITHIN GROUP (ORDER BY key [ASC|DESC], ...)]: SQLite's aggregates take no
+                ' order, so TSQL_STRING_AGG(value, separator, 'A' or 'D' a key, key, ...) sorts the group's values itself.
+                Dim iClose = MatchingParen(lst, iNext)
+                Dim lstArgs = SplitTopLevel(lst, iNext + 1, iClose - 1)
+                Dim iEnd As Integer = iClose
+                Dim sDirections As String = ""
+                Dim lstKeys As New List(Of List(Of Token))
+                Dim iWithin = NextSignificant(lst, iClose)
+                If iWithin >= 0 AndAlso lst(iWithin).IsWord("WITHIN") Then
+                    Dim iOpen = lst.FindIndex(iWithin, Function(t) t.IsSymbol("("))
+                    iEnd = MatchingParen(lst, iOpen)
+                    Dim iBy = lst.FindIndex(iOpen, Function(t) t.IsWord("BY"))
+                    For Each lstKey In SplitTopLevel(lst, iBy + 1, iEnd - 1)
+                        Dim iLast = PrevSignificant(lstKey, lstKey.Count)
+                        sDirections &= If(lstKey(iLast).IsWord("DESC"), "D", "A")
+                        If lstKey(iLast).IsWord("ASC", "DESC") Then lstKey = lstKey.GetRange(0, iLast)
+                        lstKeys.Add(lstKey)
+                    Next
+                End If
+                Dim lstCall As New List(Of Token) From {New Token(TokenKind.Word, "TSQL_STRING_AGG"), New Token(TokenKind.Symbol, "(")}
+                lstCall.AddRange(lstArgs(0))
+                lstCall.Add(New Token(TokenKind.Symbol, ","))
+                lstCall.AddRange(lstArgs(1))
+                lstCall.Add(New Token(TokenKind.Symbol, ","))
+                lstCall.Add(New Token(TokenKind.Text, "'" & sDirections & "'"))
+                For Each lstKey In lstKeys
+                    lstCall.Add(New Token(TokenKind.Symbol, ","))
+                    lstCall.AddRange(lstKey)
+                Next
+                lstCall.Add(New Token(TokenKind.Symbol, ")"))
+                lst.RemoveRange(i, iEnd - i + 1)
+                lst.InsertRange(i, lstCall)
             ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "IFNULL")
             ElseIf tok.IsWord("DATEADD", "DATEDIFF", "DATEPART") AndAlso bCall Then
@@ -1169,7 +1292,7 @@ Friend Module TSqlBatch
 
     Private ReadOnly _SelectListEnds As String() = {"FROM", "INTO", "WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION"}
 
-    ''' <summary>In the SELECT list from iSelect, T-SQL's "[alias] = expression" becomes "expression AS [alias]".</summary>
+    ''' <summary>In the SELECT list from iSelect, T-SQL's "[alias] = expression" becomes "expression AS [alias]", and T.col "T.col AS col".</summary>
     Private Sub RewriteAliases(lst As List(Of Token), iSelect As Integer)
         Dim iItem = NextSignificant(lst, iSelect)
         If iItem >= 0 AndAlso lst(iItem).IsWord("DISTINCT", "ALL") Then iItem = NextSignificant(lst, iItem)
@@ -1199,11 +1322,30 @@ Friend Module TSqlBatch
                 lst(iItem) = New Token(TokenKind.Space, " ")
                 lst(iEquals) = New Token(TokenKind.Space, " ")
                 iEnd += 1
+            ElseIf IsQualifiedColumn(lst, iItem, PrevSignificant(lst, iEnd)) Then
+                ' T.col: SQL Server's ORDER BY finds col among the list's names first; SQLite's only among its aliases.
+                lst.Insert(iEnd, New Token(TokenKind.Word, " AS " & lst(PrevSignificant(lst, iEnd)).Text & " "))
+                iEnd += 1
             End If
             If Not bMore Then Exit Sub
             iItem = NextSignificant(lst, iEnd)
         End While
     End Sub
+
+    ''' <summary>True where tokens iStart..iEnd are a column named with its table (T.col, dbo.T.col), and no more.</summary>
+    Private Function IsQualifiedColumn(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        Dim iParts As Integer = 0
+        Dim j As Integer = iStart
+        While True
+            If lst(j).Kind <> TokenKind.Name AndAlso (lst(j).Kind <> TokenKind.Word OrElse lst(j).IsWord(_NotTerms) OrElse lst(j).Text.StartsWith("@")) Then Return False
+            iParts += 1
+            If j = iEnd Then Return iParts > 1
+            Dim iDot = NextSignificant(lst, j)
+            If iDot < 0 OrElse iDot >= iEnd OrElse Not lst(iDot).IsSymbol(".") Then Return False
+            j = NextSignificant(lst, iDot)
+        End While
+        Return False
+    End Function
 
     ''' <summary>Words that end a term of an expression rather than name a column.</summary>
     Private ReadOnly _NotTerms As String() = {"SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "WHEN", "THEN", "ELSE", "CASE", "END",

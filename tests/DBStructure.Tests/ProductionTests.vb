@@ -139,4 +139,59 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CompletionsAreTotalledByTheShiftTheyFellIn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim typNight As New cls_Shift With {.Code = "NIGHT", .Name = "NIGHT", .StartTime = #1/1/1900 10:00:00 PM#, .EndTime = #1/1/1900 6:00:00 AM#, .SpanMidnightFlag = YesNoType.Yes, .ReportingDateAdjust = 1,
+                                            .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typNight, typConnection))
+        Dim lNightID As Long = typConnection.dbcConnector.Identity
+        ' 40 of paint in drums of 20 (units 7) late on Monday night and 30 early Tuesday morning: one night shift.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, 7, 20)", New Hashtable From {{"@ProductID", lPaint}}))
+        For Each oCompletion In {New With {.Time = "2027-01-04T23:00:00", .Qty = 2, .UOM = 7}, New With {.Time = "2027-01-05T03:00:00", .Qty = 30, .UOM = 0}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WorkCentreID], [ShiftID], [CompletionDate], [ActualQty], [UOMID], [IsReversed], [ReverseCompletionID]) VALUES (8, @ProductID, 4, @ShiftID, @Time, @Qty, @UOM, 0, 0)",
+                                                           New Hashtable From {{"@ProductID", lPaint}, {"@ShiftID", lNightID}, {"@Time", oCompletion.Time}, {"@Qty", oCompletion.Qty}, {"@UOM", oCompletion.UOM}}))
+        Next
+
+        Dim dtShifts As DataTable = clsBatchCardCompletion.GetBatchCardCompletionsByShift(8, True, False, typConnection).Tables(0)
+
+        Assert.Equal(1, dtShifts.Rows.Count)
+        Assert.Equal(70D, CDec(dtShifts.Rows(0)("CompletedQty")))
+        Assert.Equal(#1/4/2027 10:00:00 PM#, CDate(dtShifts.Rows(0)("MinShiftStartDate")))
+        ' A night shift reports on the day after it starts.
+        Assert.Equal(#1/5/2027#, CDate(dtShifts.Rows(0)("ShiftReportingDate")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PickJobOfABatchCardIsNumberedAfterItAndPutsTheCardInProgress()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        Dim typJob As New cls_FML_BatchPickJob With {.BatchCardID = typCard.ID, .WarehouseID = 3, .PickDate = #1/6/2027#, .PickQty = 200, ._BatchNumber = typCard.BatchNumber}
+        typJob.PickJobLines.Add(New cls_FML_BatchPickJobLine With {.LineNumber = "1", .ProductID = lResin, .MixName = "Mix", .Quantity = 120, .SOHQuantity = 120, .NeededQty = 120, .NeededSOHQty = 120})
+        typJob.FinishedProducts.Add(New cls_FML_BatchPickJobFinProd With {.ProductID = lPaint, .PickQty = 200, .SOHPickQty = 200})
+
+        Assert.True(clsBatchPickJob.InsertFML_BatchPickJob(typJob, False, False, typConnection))
+
+        Dim typRead As cls_FML_BatchPickJob = clsBatchPickJob.GetFML_BatchPickJob(typJob.ID, typConnection)
+        Assert.StartsWith("B0001-", typRead.PickNumber)
+        Dim dtLines As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ProductID], [Quantity] FROM [FML_BatchPickJobLine] WHERE [BatchPickJobID] = " & typJob.ID).Tables(0)
+        Assert.Equal(1, dtLines.Rows.Count)
+        Assert.Equal(120.0, CDbl(dtLines.Rows(0)("Quantity")))
+        Assert.Equal(200.0, clsBatchPickJobFinProd.GetFML_BatchPickJobFinProd(" WHERE [BatchPickJobID] = " & typJob.ID, typConnection).PickQty)
+        Dim rowCard As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ActivePickJobID], [StatusID] FROM [FML_BatchCard] WHERE [ID] = " & typCard.ID).Tables(0).Rows(0)
+        Assert.Equal(typJob.ID, CLng(rowCard("ActivePickJobID")))
+        Assert.Equal(CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection)), CLng(rowCard("StatusID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
