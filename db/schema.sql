@@ -5365,13 +5365,13 @@ BEGIN
     WHERE [ManifestID] = @ManifestID AND (@ManifestLineID = 0 OR [ID] = @ManifestLineID)
 END
 GO
--- dbo.CreateSendRecvFromDebtor: a sender/receiver for a new debtor, with its number and name, unless one with that
--- code is there already.
+-- dbo.CreateSendRecvFromDebtor: a sender/receiver for a new debtor, with its number and name and linked to it, unless
+-- one with that code is there already.
 CREATE PROCEDURE [dbo].[CreateSendRecvFromDebtor] @DebtorID INT
 AS
 BEGIN
-    INSERT INTO [SenderReceiver] ([Code], [Name])
-    SELECT ISNULL([Debtor].[DebtorNo], ''), ISNULL([Debtor].[DebtorName], '')
+    INSERT INTO [SenderReceiver] ([Code], [Name], [DebtorID])
+    SELECT ISNULL([Debtor].[DebtorNo], ''), ISNULL([Debtor].[DebtorName], ''), [Debtor].[ID]
     FROM [Debtor]
     WHERE [Debtor].[ID] = @DebtorID
       AND NOT EXISTS (SELECT 1 FROM [SenderReceiver] WHERE [SenderReceiver].[Code] = [Debtor].[DebtorNo])
@@ -7006,7 +7006,9 @@ CREATE TABLE [DWZ_View] (
 GO
 -- Stored statements transport's jobs load by name, with their grid columns: a consignment's items with where each is
 -- now (grdConsignmentItemLine: %CONNOTEID%), a pallet load's pallets with their products (grdPalletLoadProducts:
--- %PalletLoadID%), a trip plan's planned lines in the driver's time (grdTripPlanEst: %TripPlanID%, %TimeZoneID%).
+-- %PalletLoadID%), a trip plan's planned lines in the driver's time (grdTripPlanEst: %TripPlanID%, %TimeZoneID%), a work
+-- diary's lines in the diary's time with the fatigue reason of a breach (grdWorkDiary: %WorkDiaryID%, %LangID%; its caller
+-- adds the ORDER BY).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
 VALUES ('grdConsignmentItemLine',
  'SELECT I.[ID], I.[ConsignmentLineID], I.[ItemNo], I.[Items], I.[Pallets], I.[PalletSpaces], I.[Weight], I.[Cubic], I.[DGWeightValue], ISNULL(I.[Barcode], '''') AS [Barcode], I.[Barcode2D], I.[ArticleNumber], I.[LastScanDate], I.[PODID], I.[CustomerOrderLineID], I.[StockOrderLineID], I.[ChildCNItemLineID], L.[Description], P.[LocationReferenceTypeID], P.[LocationReferenceID] FROM [TMS_CNItemLine] AS I INNER JOIN [TMS_ConsignmentLine] AS L ON L.[ID] = I.[ConsignmentLineID] LEFT JOIN [TMS_ConsignmentPlanning] AS P ON P.[CNItemLineID] = I.[ID] AND P.[InActualFlag] = 1 AND P.[OutActualFlag] = 0 WHERE L.[ConsignmentID] = %CONNOTEID% ORDER BY L.[ID], I.[ItemNo]',
@@ -7014,6 +7016,9 @@ VALUES ('grdConsignmentItemLine',
 ('grdPalletLoadProducts',
  'SELECT PLL.[ID], PLL.[PalletLoadID], PLL.[PackageID], PLL.[SalesOrderLineID], ISNULL(SOL.[SalesOrderID], 0) AS [SalesOrderID], PKG.[PalletNo], PRD.[Code] AS [ProductCode], PRD.[LongDescription] AS [ProductDesc], SOL.[QtyShipped] AS [Quantity], UOM.[Code] AS [UOMCode], NULL AS [MfgDate], NULL AS [UseByDate] FROM [WMS_PalletLoadLine] AS PLL LEFT JOIN [WMS_Package] AS PKG ON PKG.[ID] = PLL.[PackageID] LEFT JOIN [SalesOrderLine] AS SOL ON SOL.[ID] = PLL.[SalesOrderLineID] LEFT JOIN [Product] AS PRD ON PRD.[ID] = SOL.[ProductID] LEFT JOIN [ProdAltUOM] AS PAU ON PAU.[ID] = SOL.[ProductUOMID] LEFT JOIN [Param] AS UOM ON UOM.[ID] = PAU.[UOMID] WHERE PLL.[PalletLoadID] = %PalletLoadID% ORDER BY PKG.[PalletNo], PLL.[ID]',
  '', 0, GETDATE(), 0, 0, 0, 0, 'A pallet load''s lines: %PalletLoadID% the load.', 'Pallet load products'),
+('grdWorkDiary',
+ 'SELECT L.[ID], L.[WorkDiaryID], dbo.ConvertFromUTCDate(L.[LineTime], W.[TimeZoneID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [LineTime], L.[Location], L.[Odometer], L.[FleetID], L.[RegistrationNo], L.[TripPlanID], L.[ManifestID], L.[Notes], L.[WorkingFlag], L.[BreachFlag], L.[CompBreachFlag], L.[RuleID], L.[ReasonID], ISNULL(R_ML.[Description], R.[Description]) AS [Reason], L.[PreTripAnswerID], L.[NonCompReasonID], L.[GPSWorkingFlag], L.[GPSLocation], L.[GPSOdometer], L.[ManualEditFlag], dbo.ConvertFromUTCDate(L.[GPSLineStartTime], W.[TimeZoneID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [GPSLineStartTime], dbo.ConvertFromUTCDate(L.[GPSLineEndTime], W.[TimeZoneID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [GPSLineEndTime], L.[GPSLineType] FROM [TMS_WorkDiaryLine] AS L INNER JOIN [TMS_WorkDiary] AS W ON W.[ID] = L.[WorkDiaryID] LEFT JOIN [TimeZone] AS TZ ON TZ.[ID] = W.[TimeZoneID] LEFT JOIN [Param] AS R ON R.[ID] = L.[ReasonID] LEFT JOIN [Param_ML] AS R_ML ON R_ML.[ParamID] = R.[ID] AND R_ML.[LanguageID] = %LangID% WHERE L.[WorkDiaryID] = %WorkDiaryID%',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A work diary''s lines: %WorkDiaryID% the diary, %LangID% the language of the reason; ordered by its caller.', 'Work diary'),
 ('grdTripPlanEst',
  'SELECT E.[ID], E.[TripPlanID], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [LineTime], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineDate], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineTime], E.[Location], E.[BreakTypeID], E.[BreakLength], DATEADD(MINUTE, CAST(E.[BreakLength] * 60 AS INT), dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag])) AS [EndRestTime], E.[CompliesFlag], E.[CompCompliesFlag], E.[ReasonID], E.[Notes], E.[RuleID], dbo.ConvertFromUTCDate(E.[BreachTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [BreachTime] FROM [TMS_TripPlanEstLine] AS E LEFT JOIN [TimeZone] AS TZ ON TZ.[ID] = %TimeZoneID% WHERE E.[TripPlanID] = %TripPlanID% ORDER BY E.[LineTime]',
  '', 0, GETDATE(), 0, 0, 0, 0, 'A trip plan''s planned lines: %TripPlanID% the plan, %TimeZoneID% the driver''s time zone.', 'Trip plan')

@@ -199,4 +199,50 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SalesOrderReferenceNamesEachConsignmentItsLinesAreOn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrder] ([ConsignmentReference]) VALUES ('')"))
+        Dim lOrderID As Long = dbc.Identity
+        Dim lstLines As New List(Of cls_SalesOrderLine)
+        For iLine As Integer = 1 To 3
+            Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID]) VALUES (@OrderID)", New Hashtable From {{"@OrderID", lOrderID}}))
+            lstLines.Add(New cls_SalesOrderLine With {.ID = dbc.Identity, .SalesOrderID = lOrderID})
+        Next
+        Dim lFirstID As Long = SeedConsignment(typConnection, "CN000001")
+        Dim lSecondID As Long = SeedConsignment(typConnection, "CN000002")
+
+        Assert.True(clsSalesOrder.UpdateSalesOrderConsignmentReference("CN000002", lSecondID, lstLines.Skip(2).ToList(), typConnection))
+        Assert.True(clsSalesOrder.UpdateSalesOrderConsignmentReference("CN000001", lFirstID, lstLines.Take(2).ToList(), typConnection))
+
+        ' Each consignment once, whichever order the lines were put on them.
+        Assert.Equal("CN000001, CN000002", dbc.GetDataSet("SELECT [ConsignmentReference] FROM [SalesOrder] WHERE [ID] = @ID", New Hashtable From {{"@ID", lOrderID}}).Tables(0).Rows(0)(0).ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PreDeliveryAttemptIsCopiedIntoTheOrdersAndConsignmentsInstructions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'COPY_PRE_DELIVERY_LINES', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed))
+        ' A consignment as saved, with no instructions yet.
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions]) VALUES ('CN000001', '')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [ConsignmentID]) VALUES ('SO1', @ConsignmentID)", New Hashtable From {{"@ConsignmentID", lConsignmentID}}))
+        Dim lOrderID As Long = dbc.Identity
+        Dim typConfirmation As New cls_TMS_PreDeliveryConfirmation With {.BookedWith = "Jo at the dock", .Lines = New List(Of cls_TMS_PreDeliveryConfirmationLine)}
+        typConfirmation.Lines.Add(New cls_TMS_PreDeliveryConfirmationLine With {.ReferenceTableTypeID = clsPreDeliveryConfirmation.enumDocumentType.CustomerOrder, .ReferenceTableID = lOrderID,
+                                                                                .ConfirmResultID = lConfirmedID, .ConfirmedDeliveryDate = #3/12/2026#, .Notes = "Rear gate", .AttemptNumber = 1})
+
+        Assert.True(clsPreDeliveryConfirmation.InsertOrUpdate_PreDeliveryConfirmation(typConfirmation, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' The attempt as a line of text: the day it was made, the result, the date confirmed and the notes.
+        Dim sAttempt As String = Today.ToString("dd/MM/yyyy") & " CONFIRMED 12/03/2026 Rear gate" & vbCrLf
+        Assert.Equal(sAttempt, dbc.GetDataSet("SELECT [Instructions] FROM [CustomerOrder] WHERE [ID] = @ID", New Hashtable From {{"@ID", lOrderID}}).Tables(0).Rows(0)(0).ToString)
+        Assert.Equal(sAttempt, dbc.GetDataSet("SELECT [Instructions] FROM [TMS_Consignment] WHERE [ID] = @ID", New Hashtable From {{"@ID", lConsignmentID}}).Tables(0).Rows(0)(0).ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -91,4 +91,33 @@ Public Class FatigueTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DiaryDayOfFourteenHoursWorkBreachesTheTwelveHourMaximum()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDriverID As Long
+        Dim lTimeZoneID As Long = SeedTripPlanning(typConnection, lDriverID)
+        Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
+        TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
+        ' Standard hours: in any 24 hours at most 12 of work, and 7 of rest in one unbroken block.
+        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
+        Dim typRule As New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}
+        Assert.True(clsFatigueRule.InsertTMS_FatigueRule(typRule, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim lRuleID As Long = clsFatigueRule.GetTMS_FatigueRule(" WHERE [RuleNo] = 'R0001'", typConnection).ID
+        ' A new diary's grid holds the day's 96 quarter hours; the driver marks 06:00 to 20:00 as work.
+        Dim dtvLines As DataView = clsWorkDiaryLine.GetWorkDiaryLines(0, #2026-03-02#, typConnection)
+        For Each drvLine As DataRowView In dtvLines
+            drvLine("WorkingFlag") = If(CDate(drvLine("LineTime")).Hour >= 6 AndAlso CDate(drvLine("LineTime")).Hour < 20, 1, 0)
+        Next
+
+        Dim typResult As clsFatigueProcessor.ValidationResults = New clsFatigueProcessor().ValidateWorkDiaryLines(lDriverID, False, dtvLines, eFatigueScheme.STD, lTimeZoneID, #2026-03-02#, typConnection)
+
+        Assert.False(typResult.ValidResult)
+        Assert.False(typResult.Aborted)
+        Assert.Equal(eFatigueReason.OverMaxWorkHours, typResult.BreachReason)
+        ' The quarter hour from 18:00 is the first past twelve hours of work.
+        Assert.Equal(#2026-03-02 18:00#, typResult.BreachTime)
+        Assert.Equal(lRuleID, typResult.RuleID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -122,4 +122,22 @@ Public Class ManifestTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ActivitiesPutOnAManifestAddUpToItsDuration()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lManifestID As Long = SeedManifest(typConnection, "M1", 0D, #1/5/2026#)
+        ' A 45-minute load and a 1 hour 30 minute unload, as the first and second stops.
+        Dim typLoad As New cls_TMS_ManifestActivity With {.Description = "Load", .DurationMinute = 45, ._ManifestID = lManifestID, ._OrderPosition = 1}
+        Dim typUnload As New cls_TMS_ManifestActivity With {.Description = "Unload", .DurationHour = 1, .DurationMinute = 30, ._ManifestID = lManifestID, ._OrderPosition = 2}
+
+        Assert.True(clsManifestActivity.SaveManifestActivity(typLoad, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsManifestActivity.SaveManifestActivity(typUnload, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal("2:15", clsManifestActivity.FunctionGetConsignmentManifestTotalDurationInHoursAndMinutes(lManifestID, typConnection))
+        Assert.Equal("Unload", clsManifestActivity.GetTMS_ManifestActivity(typUnload.ID, typConnection).Description)
+        Dim dsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [ManifestActivityID] FROM [TMS_ManifestLine] WHERE [ManifestID] = @ID ORDER BY [OrderPosition]", New Hashtable From {{"@ID", lManifestID}})
+        Assert.Equal({typLoad.ID, typUnload.ID}, dsLines.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CLng(r(0))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -241,4 +241,19 @@ Public Class TransportTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub NewDebtorGetsItsSenderReceiver()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores", .Active = 1, ._CreateSenderReceiver = True}
+
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dsReceiver As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [Code], [Name], [DebtorID] FROM [SenderReceiver]")
+        Dim rReceiver As DataRow = Assert.Single(dsReceiver.Tables(0).Rows.Cast(Of DataRow)())
+        Assert.Equal("D001", rReceiver("Code").ToString)
+        Assert.Equal("Acme Stores", rReceiver("Name").ToString)
+        Assert.Equal(typDebtor.ID, CLng(rReceiver("DebtorID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
