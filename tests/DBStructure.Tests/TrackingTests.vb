@@ -1,4 +1,4 @@
-''' <summary>Transport tracking: consignments' planning rows put onto manifests, on the stand-in database.</summary>
+''' <summary>Transport tracking: consignments' planning rows put onto manifests, and the jobs a GPS system reports, on the stand-in database.</summary>
 Public Class TrackingTests
 
     ''' <summary>A TRACKING_STATUS row whose NumField1 holds the status's number; returns its ID.</summary>
@@ -142,6 +142,31 @@ Public Class TrackingTests
         Assert.False(clsTMS_Manifest.RemoveAllConsignmentFromManifest(lManifestID, typConnection, True))
         Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [TMS_ManifestLine]").Tables(0).Rows.Count)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub GpsJobIsKeptFoundAndMarkedProcessed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' A job the GPS system reports for a consignment on manifest 12.
+        Dim typGPS As New cls_TMS_GPSConsignment With {.GPSConsignmentID = "CN000001", .GPSUnitID = "UNIT-7", .GPSStatus = "Started", .GPSText = "On the way", .GPSJobFound = 1,
+                                                      .GPSDateTime = #3/2/2026 9:30:00 AM#, .ICSConsignmentID = 5, .ICSManifestID = 12, .ICSTrackingID = 40, .ICSGPSSystemID = 2}
+
+        Assert.True(clsGPSConsignment.InsertTMS_GPSConsignment(typGPS, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_TMS_GPSConsignment = clsGPSConsignment.GetTMS_GPSConsignment(" WHERE [GPSConsignmentID] = 'CN000001'", typConnection)
+        Assert.Equal("On the way", typRead.GPSText)
+        Assert.Equal(#3/2/2026 9:30:00 AM#, typRead.GPSDateTime)
+        Assert.Equal(1, typRead.Active)
+        ' A new poll of system 2 has not seen it yet; once sent, the manifest's jobs are processed.
+        clsGPSConsignment.SetGPSNotFound(0, 2, typConnection)
+        clsGPSConsignment.SetGPSAsProcessed(12, "manifest", typConnection)
+        typRead = clsGPSConsignment.GetTMS_GPSConsignment(typRead.ID, typConnection)
+        Assert.Equal(0, typRead.GPSJobFound)
+        Assert.Equal(1, typRead.Processed)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' A job without the GPS unit it is on is refused.
+        Assert.False(clsGPSConsignment.InsertTMS_GPSConsignment(New cls_TMS_GPSConsignment With {.GPSConsignmentID = "CN000002"}, typConnection))
+        Assert.Contains("[GPSUnitID] cannot be empty", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
