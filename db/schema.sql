@@ -4007,13 +4007,16 @@ CREATE TABLE [WMS_CustomerProduct] (
     [LastUpdated] DATETIME NULL
 )
 GO
--- Senders and receivers of goods (a line may be for one of them); only what sales order lines read.
+-- Senders and receivers of goods (a line may be for one of them); what sales order lines read, their debtor and
+-- creditor, and the delivery run and drop sequence that auto manifesting reads.
 CREATE TABLE [SenderReceiver] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(255) NOT NULL DEFAULT '',
     [Name] NVARCHAR(255) NOT NULL DEFAULT '',
     [DebtorID] INT NOT NULL DEFAULT 0,
-    [CreditorID] INT NOT NULL DEFAULT 0
+    [CreditorID] INT NOT NULL DEFAULT 0,
+    [DeliveryRunID] INT NOT NULL DEFAULT 0,
+    [DropSequence] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_BankDeposit] (
@@ -5278,7 +5281,7 @@ RETURN (
             AND ([TMS_ManifestTemplate].[AutoCreate_StartDate] IS NULL OR [TMS_ManifestTemplate].[AutoCreate_StartDate] <= GETDATE())
             AND ([TMS_ManifestTemplate].[AutoCreate_EndDate] IS NULL OR [TMS_ManifestTemplate].[AutoCreate_EndDate] >= CAST(GETDATE() AS DATE))) AS [Templates]
     WHERE ([Templates].[LastAutoCreated] IS NULL OR [Templates].[LastAutoCreated] < CAST(GETDATE() AS DATE))
-      AND 1 = CASE DATEDIFF(DAY, '19000101', [Templates].[ManifestDate]) % 7
+      AND 1 = CASE DATEDIFF(DAY, '1900-01-01', [Templates].[ManifestDate]) % 7
                   WHEN 0 THEN [Templates].[Pickup_Monday] WHEN 1 THEN [Templates].[Pickup_Tuesday] WHEN 2 THEN [Templates].[Pickup_Wednesday]
                   WHEN 3 THEN [Templates].[Pickup_Thursday] WHEN 4 THEN [Templates].[Pickup_Friday] WHEN 5 THEN [Templates].[Pickup_Saturday]
                   ELSE [Templates].[Pickup_Sunday] END
@@ -5362,17 +5365,80 @@ BEGIN
     WHERE [ManifestID] = @ManifestID AND (@ManifestLineID = 0 OR [ID] = @ManifestLineID)
 END
 GO
--- dbo.CreateSendRecvFromDebtor: a sender/receiver for a new debtor, with its number and name, unless one with that
--- code is there already.
+-- dbo.CreateSendRecvFromDebtor: a sender/receiver for a new debtor, with its number and name and linked to it, unless
+-- one with that code is there already.
 CREATE PROCEDURE [dbo].[CreateSendRecvFromDebtor] @DebtorID INT
 AS
 BEGIN
-    INSERT INTO [SenderReceiver] ([Code], [Name])
-    SELECT ISNULL([Debtor].[DebtorNo], ''), ISNULL([Debtor].[DebtorName], '')
+    INSERT INTO [SenderReceiver] ([Code], [Name], [DebtorID])
+    SELECT ISNULL([Debtor].[DebtorNo], ''), ISNULL([Debtor].[DebtorName], ''), [Debtor].[ID]
     FROM [Debtor]
     WHERE [Debtor].[ID] = @DebtorID
       AND NOT EXISTS (SELECT 1 FROM [SenderReceiver] WHERE [SenderReceiver].[Code] = [Debtor].[DebtorNo])
 END
+GO
+-- dbo.GetManifestConsignmentCost: one row for each consignment on a manifest (its lines) or holding a cost row for it
+-- (TMS_ManifestConsignmentCost), for the manifest cost and revenue analysis: the cost row (ID, Cost, Override; 0 when
+-- none, and Valid its manifest), Status ADDED (on the manifest, no cost row yet), EXISTS (both) or REMOVED (cost row,
+-- no longer on the manifest), the manifest's SubcontractorCost and number, the consignment's revenue before tax
+-- (SubTotal and ExtraCharges) and TotalCostWeight (ConsignmentChargeWeight), both 0 once it is off the manifest, so that
+-- it takes no share there, its TotalWeight and cost (TMS_ConsignmentCost),
+-- and of the items on this manifest: whether they are all of the consignment's (a consignment line, CNItemLineID 0,
+-- carries them all) and their share of their consignment lines' CostWeight by items.
+CREATE FUNCTION [dbo].[GetManifestConsignmentCost] ()
+RETURNS TABLE
+AS
+RETURN (
+    SELECT ISNULL([MCC].[ID], 0) AS [ID], [Pairs].[ManifestID], [Pairs].[ConsignmentID]
+         , ISNULL([MCC].[Cost], 0) AS [Cost], ISNULL([MCC].[Override], 0) AS [Override]
+         , [TMS_Manifest].[SubcontractorCost], [TMS_Manifest].[ManifestNumber]
+         , CASE WHEN [Lines].[ConsignmentID] IS NULL THEN 0 ELSE [TMS_Consignment].[SubTotal] + [TMS_Consignment].[ExtraCharges] END AS [ConsignmentRevenue]
+         , CASE WHEN [Lines].[ConsignmentID] IS NULL THEN 0 ELSE [TMS_Consignment].[TotalCostWeight] END AS [ConsignmentChargeWeight]
+         , [TMS_Consignment].[TotalWeight] AS [ConsignmentWeight]
+         , ISNULL([TMS_ConsignmentCost].[TotalCost], 0) AS [ConsignmentTotalCosts]
+         , ISNULL([MCC].[ManifestID], 0) AS [Valid]
+         , CASE WHEN [MCC].[ID] IS NULL THEN 'ADDED' WHEN [Lines].[ConsignmentID] IS NULL THEN 'REMOVED' ELSE 'EXISTS' END AS [Status]
+         , CASE WHEN [Lines].[WholeConsignment] = 1
+                  OR [Lines].[ItemCount] >= (SELECT COUNT(*) FROM [TMS_CNItemLine]
+                                             INNER JOIN [TMS_ConsignmentLine] ON [TMS_ConsignmentLine].[ID] = [TMS_CNItemLine].[ConsignmentLineID]
+                                             WHERE [TMS_ConsignmentLine].[ConsignmentID] = [Pairs].[ConsignmentID])
+                THEN 1 ELSE 0 END AS [AllItemsManifested]
+         , ISNULL([Lines].[ItemsChargeWeight], 0) AS [ItemsChargeWeight]
+    FROM (SELECT [ManifestID], [ConsignmentID] FROM [TMS_ManifestLine]
+          UNION
+          SELECT [ManifestID], [ConsignmentID] FROM [TMS_ManifestConsignmentCost]) AS [Pairs]
+    INNER JOIN [TMS_Manifest] ON [TMS_Manifest].[ID] = [Pairs].[ManifestID]
+    INNER JOIN [TMS_Consignment] ON [TMS_Consignment].[ID] = [Pairs].[ConsignmentID]
+    LEFT JOIN [TMS_ConsignmentCost] ON [TMS_ConsignmentCost].[ConsignmentID] = [Pairs].[ConsignmentID]
+    LEFT JOIN [TMS_ManifestConsignmentCost] AS [MCC] ON [MCC].[ManifestID] = [Pairs].[ManifestID] AND [MCC].[ConsignmentID] = [Pairs].[ConsignmentID]
+    LEFT JOIN (SELECT [Items].[ManifestID], [Items].[ConsignmentID]
+                    , MAX(CASE WHEN [Items].[CNItemLineID] = 0 THEN 1 ELSE 0 END) AS [WholeConsignment]
+                    , SUM(CASE WHEN [Items].[CNItemLineID] > 0 THEN 1 ELSE 0 END) AS [ItemCount]
+                    , SUM(CASE WHEN [TMS_ConsignmentLine].[Items] > 0 THEN [TMS_ConsignmentLine].[CostWeight] * [TMS_CNItemLine].[Items] / [TMS_ConsignmentLine].[Items] ELSE 0 END) AS [ItemsChargeWeight]
+               FROM (SELECT DISTINCT [ManifestID], [ConsignmentID], [CNItemLineID] FROM [TMS_ManifestLine]) AS [Items]
+               LEFT JOIN [TMS_CNItemLine] ON [TMS_CNItemLine].[ID] = [Items].[CNItemLineID]
+               LEFT JOIN [TMS_ConsignmentLine] ON [TMS_ConsignmentLine].[ID] = [TMS_CNItemLine].[ConsignmentLineID]
+               GROUP BY [Items].[ManifestID], [Items].[ConsignmentID]) AS [Lines]
+           ON [Lines].[ManifestID] = [Pairs].[ManifestID] AND [Lines].[ConsignmentID] = [Pairs].[ConsignmentID]
+)
+GO
+-- dbo.GetManifestConsignmentCostUpdatedSince: the rows of dbo.GetManifestConsignmentCost for the manifests a change since
+-- @StartDate touches: a manifest or consignment updated since then (LastUpdated), and every manifest that carries one of
+-- those manifests' consignments, so that each consignment's legs and each manifest's consignments come back whole.
+CREATE FUNCTION [dbo].[GetManifestConsignmentCostUpdatedSince] (@StartDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT [All].*
+    FROM [dbo].[GetManifestConsignmentCost]() AS [All]
+    WHERE [All].[ManifestID] IN (SELECT [Related].[ManifestID]
+                                 FROM [dbo].[GetManifestConsignmentCost]() AS [Related]
+                                 WHERE [Related].[ConsignmentID] IN (SELECT [Changed].[ConsignmentID]
+                                                                     FROM [dbo].[GetManifestConsignmentCost]() AS [Changed]
+                                                                     INNER JOIN [TMS_Manifest] ON [TMS_Manifest].[ID] = [Changed].[ManifestID]
+                                                                     INNER JOIN [TMS_Consignment] ON [TMS_Consignment].[ID] = [Changed].[ConsignmentID]
+                                                                     WHERE [TMS_Manifest].[LastUpdated] >= @StartDate OR [TMS_Consignment].[LastUpdated] >= @StartDate))
+)
 GO
 -- Consignment credits (clsCNCredit) and their lines.
 CREATE TABLE [TMS_CNCredit] (
@@ -6940,7 +7006,9 @@ CREATE TABLE [DWZ_View] (
 GO
 -- Stored statements transport's jobs load by name, with their grid columns: a consignment's items with where each is
 -- now (grdConsignmentItemLine: %CONNOTEID%), a pallet load's pallets with their products (grdPalletLoadProducts:
--- %PalletLoadID%), a trip plan's planned lines in the driver's time (grdTripPlanEst: %TripPlanID%, %TimeZoneID%).
+-- %PalletLoadID%), a trip plan's planned lines in the driver's time (grdTripPlanEst: %TripPlanID%, %TimeZoneID%), a work
+-- diary's lines in the diary's time with the fatigue reason of a breach (grdWorkDiary: %WorkDiaryID%, %LangID%; its caller
+-- adds the ORDER BY).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
 VALUES ('grdConsignmentItemLine',
  'SELECT I.[ID], I.[ConsignmentLineID], I.[ItemNo], I.[Items], I.[Pallets], I.[PalletSpaces], I.[Weight], I.[Cubic], I.[DGWeightValue], ISNULL(I.[Barcode], '''') AS [Barcode], I.[Barcode2D], I.[ArticleNumber], I.[LastScanDate], I.[PODID], I.[CustomerOrderLineID], I.[StockOrderLineID], I.[ChildCNItemLineID], L.[Description], P.[LocationReferenceTypeID], P.[LocationReferenceID] FROM [TMS_CNItemLine] AS I INNER JOIN [TMS_ConsignmentLine] AS L ON L.[ID] = I.[ConsignmentLineID] LEFT JOIN [TMS_ConsignmentPlanning] AS P ON P.[CNItemLineID] = I.[ID] AND P.[InActualFlag] = 1 AND P.[OutActualFlag] = 0 WHERE L.[ConsignmentID] = %CONNOTEID% ORDER BY L.[ID], I.[ItemNo]',
@@ -6948,6 +7016,9 @@ VALUES ('grdConsignmentItemLine',
 ('grdPalletLoadProducts',
  'SELECT PLL.[ID], PLL.[PalletLoadID], PLL.[PackageID], PLL.[SalesOrderLineID], ISNULL(SOL.[SalesOrderID], 0) AS [SalesOrderID], PKG.[PalletNo], PRD.[Code] AS [ProductCode], PRD.[LongDescription] AS [ProductDesc], SOL.[QtyShipped] AS [Quantity], UOM.[Code] AS [UOMCode], NULL AS [MfgDate], NULL AS [UseByDate] FROM [WMS_PalletLoadLine] AS PLL LEFT JOIN [WMS_Package] AS PKG ON PKG.[ID] = PLL.[PackageID] LEFT JOIN [SalesOrderLine] AS SOL ON SOL.[ID] = PLL.[SalesOrderLineID] LEFT JOIN [Product] AS PRD ON PRD.[ID] = SOL.[ProductID] LEFT JOIN [ProdAltUOM] AS PAU ON PAU.[ID] = SOL.[ProductUOMID] LEFT JOIN [Param] AS UOM ON UOM.[ID] = PAU.[UOMID] WHERE PLL.[PalletLoadID] = %PalletLoadID% ORDER BY PKG.[PalletNo], PLL.[ID]',
  '', 0, GETDATE(), 0, 0, 0, 0, 'A pallet load''s lines: %PalletLoadID% the load.', 'Pallet load products'),
+('grdWorkDiary',
+ 'SELECT L.[ID], L.[WorkDiaryID], dbo.ConvertFromUTCDate(L.[LineTime], W.[TimeZoneID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [LineTime], L.[Location], L.[Odometer], L.[FleetID], L.[RegistrationNo], L.[TripPlanID], L.[ManifestID], L.[Notes], L.[WorkingFlag], L.[BreachFlag], L.[CompBreachFlag], L.[RuleID], L.[ReasonID], ISNULL(R_ML.[Description], R.[Description]) AS [Reason], L.[PreTripAnswerID], L.[NonCompReasonID], L.[GPSWorkingFlag], L.[GPSLocation], L.[GPSOdometer], L.[ManualEditFlag], dbo.ConvertFromUTCDate(L.[GPSLineStartTime], W.[TimeZoneID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [GPSLineStartTime], dbo.ConvertFromUTCDate(L.[GPSLineEndTime], W.[TimeZoneID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [GPSLineEndTime], L.[GPSLineType] FROM [TMS_WorkDiaryLine] AS L INNER JOIN [TMS_WorkDiary] AS W ON W.[ID] = L.[WorkDiaryID] LEFT JOIN [TimeZone] AS TZ ON TZ.[ID] = W.[TimeZoneID] LEFT JOIN [Param] AS R ON R.[ID] = L.[ReasonID] LEFT JOIN [Param_ML] AS R_ML ON R_ML.[ParamID] = R.[ID] AND R_ML.[LanguageID] = %LangID% WHERE L.[WorkDiaryID] = %WorkDiaryID%',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A work diary''s lines: %WorkDiaryID% the diary, %LangID% the language of the reason; ordered by its caller.', 'Work diary'),
 ('grdTripPlanEst',
  'SELECT E.[ID], E.[TripPlanID], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [LineTime], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineDate], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineTime], E.[Location], E.[BreakTypeID], E.[BreakLength], DATEADD(MINUTE, CAST(E.[BreakLength] * 60 AS INT), dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag])) AS [EndRestTime], E.[CompliesFlag], E.[CompCompliesFlag], E.[ReasonID], E.[Notes], E.[RuleID], dbo.ConvertFromUTCDate(E.[BreachTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [BreachTime] FROM [TMS_TripPlanEstLine] AS E LEFT JOIN [TimeZone] AS TZ ON TZ.[ID] = %TimeZoneID% WHERE E.[TripPlanID] = %TripPlanID% ORDER BY E.[LineTime]',
  '', 0, GETDATE(), 0, 0, 0, 0, 'A trip plan''s planned lines: %TripPlanID% the plan, %TimeZoneID% the driver''s time zone.', 'Trip plan')
