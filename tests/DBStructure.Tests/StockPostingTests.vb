@@ -1,0 +1,98 @@
+''' <summary>Warehouse postings on the stand-in database: stocktake variances, stock valuation, batch renames and snapshots.</summary>
+Public Class StockPostingTests
+
+    <Fact>
+    Public Sub PostingAStocktakeAppliesEachVarianceToTheBinAndMarksItUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEntryCompletedID As Long = TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "ENTRY_COMPLETED", eStocktakeStatus.EntryCompleted)
+        Dim lUpdatedID As Long = TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "UPDATED", eStocktakeStatus.Updated)
+        Dim lIDs(3) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH1', 'Counted warehouse')"))
+            lIDs(0) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES ('PEAR', 'Pear', 4)"))
+            lIDs(1) = .Identity
+            Dim colStock As New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@ProductID", lIDs(1)}, {"@StatusID", lEntryCompletedID}}
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, 4, 1)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([WarehouseID], [ProductID], [SOHQty]) VALUES (@WarehouseID, @ProductID, 10)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatch] ([WarehouseID], [ProductID], [SOHQty]) VALUES (@WarehouseID, @ProductID, 10)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([WarehouseID], [ProductID], [BinLocationID], [SOHQty]) VALUES (@WarehouseID, @ProductID, 3, 10)", colStock))
+            lIDs(2) = .Identity
+            colStock("@BinID") = lIDs(2)
+            Assert.True(.ExecSQL("INSERT INTO [Stocktake] ([Description], [SnapshotNo], [WarehouseID], [StocktakeStatusID], [DateCreated]) VALUES ('Bin 3', 'ST1', @WarehouseID, @StatusID, GETDATE())", colStock))
+            lIDs(3) = .Identity
+            colStock("@StocktakeID") = lIDs(3)
+            Assert.True(.ExecSQL("INSERT INTO [StocktakeLine] ([StocktakeID], [WHBatchBinID], [WarehouseID], [BinLocationID], [ProductID], [SOHQty], [CountQty]) VALUES (@StocktakeID, @BinID, @WarehouseID, 3, @ProductID, 10, 8)", colStock))
+        End With
+
+        Assert.True(clsStocktake.UpdateStocktakeVariance(lIDs(3), typConnection))
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(lUpdatedID, clsStocktake.GetStocktake(lIDs(3), False, typConnection).StocktakeStatusID)
+        Assert.Equal(8D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lIDs(2)).Tables(0).Rows(0)(0)))
+        Assert.Equal(8D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lIDs(1)).Tables(0).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub AValuationTakesEachProductsStockAsAtItsDateWithItsCostAndListPrice()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWarehouseID, lProductID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH1', 'Valued warehouse')"))
+            lWarehouseID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('PLUM', 'Plum')"))
+            lProductID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [PriceLevel] ([Code], [Description], [DiscountLevel]) VALUES ('LIST', 'List', 0)"))
+            Dim colStock As New Hashtable From {{"@WarehouseID", lWarehouseID}, {"@ProductID", lProductID}, {"@LevelID", .Identity}, {"@March", New Date(2024, 3, 1)}, {"@May", New Date(2024, 5, 2)}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([WarehouseID], [ProductID], [SOHQty]) VALUES (@WarehouseID, @ProductID, 20)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_StockTransaction] ([WarehouseID], [ProductID], [BinLocationID], [Qty], [DocumentDate]) VALUES (@WarehouseID, @ProductID, 3, 5, @May)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @March, 1.5)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @May, 1.75)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [ProductPriceLevel] ([ProductID], [PriceLevelID], [EffectiveDate], [Price]) VALUES (@ProductID, @LevelID, @March, 4)", colStock))
+        End With
+        Dim typValuation As New cls_WMS_StockValuation With {.ValuationDate = New Date(2024, 4, 30), .WarehouseID = lWarehouseID}
+
+        Dim lValuationID As Long = clsStockValuation.GenerateStockValuation(typValuation.ValuationDate, typValuation, False, typConnection)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Dim rowDetail As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [SOHQty], [UnitCost], [ListPrice] FROM [WMS_StockValuationDetail] WHERE [StockValuationID] = " & lValuationID).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(15D, CDec(rowDetail("SOHQty")))
+        Assert.Equal(1.5D, CDec(rowDetail("UnitCost")))
+        Assert.Equal(4D, CDec(rowDetail("ListPrice")))
+    End Sub
+
+    <Fact>
+    Public Sub RenamingABatchRenamesItInTheStockItsTransactionsAndItsPackages()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID, lBinID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('CHEESE', 'Cheese')"))
+            lProductID = .Identity
+            Dim colStock As New Hashtable From {{"@ProductID", lProductID}, {"@Batch", "B1"}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatch] ([WarehouseID], [ProductID], [Serial_Batch], [SOHQty]) VALUES (2, @ProductID, @Batch, 10)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (2, @ProductID, 3, @Batch, 10)", colStock))
+            lBinID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_StockTransaction] ([WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [Qty], [TransactionType]) VALUES (2, @ProductID, 3, @Batch, 10, 1)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_PackageLine] ([PackageID], [ProductID], [SerialBatch], [Quantity]) VALUES (5, @ProductID, @Batch, 10)", colStock))
+        End With
+        Dim clsRename As New clsModifyTraceabilityFunction(typConnection) With {.ModifyType = clsModifyTraceabilityFunction.enumModifyType.BatchTraceability}
+        With clsRename.BatchChangeInfo
+            .ProductID = lProductID
+            .ProductCode = "CHEESE"
+            .Traceability = New cls_ProductTraceability With {.BatchSerialRequired = True}
+            .typSerial.SerialBatch = "B1"
+            .typNewSerial.SerialBatch = "B2"
+        End With
+
+        Assert.True(clsRename.Process(), typConnection.chlHandler.GetMessageHistory())
+
+        Dim sHistory As String = Text.RegularExpressions.Regex.Replace(typConnection.chlHandler.GetMessageHistory(), "^\d{4}-\d\d-\d\d \S+ ", "", Text.RegularExpressions.RegexOptions.Multiline)
+        Assert.Equal("clsModifyTraceabilityFunction_4: Serial batch - 'B1', Serial batch - 'B2', 4, CHEESE" & vbCrLf &
+                     "Modified Traceability Details: Changed batch details for Product CHEESE " & vbCrLf & "From: Serial batch - 'B1'" & vbCrLf & "To: Serial batch - 'B2'" & vbCrLf, sHistory)
+        For Each sSQL As String In {"SELECT [Serial_Batch] FROM [WMS_ProdWHBatch]", "SELECT [Serial_Batch] FROM [WMS_ProdWHBatchBin]", "SELECT [Serial_Batch] FROM [WMS_StockTransaction]", "SELECT [SerialBatch] FROM [WMS_PackageLine]"}
+            Assert.Equal("B2", typConnection.dbcConnector.GetDataSet(sSQL).Tables(0).Rows.Cast(Of DataRow).Single()(0).ToString)
+        Next
+        Assert.Equal(lBinID, CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin]").Tables(0).Rows(0)(0)))
+    End Sub
+
+End Class
