@@ -8553,6 +8553,138 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
  GROUP BY [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch], [StockOrderBatchDetail].[UseByDate],
  [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID], [GradeParam].[Code], [WMS_BinLocation].[Code]', 'MIN([StockOrderBatchDetail].[ID])', 'Stock order batch details to print')
 GO
+-- Stock forecast: a product's stock in a warehouse as its open documents will move it, one row a document
+-- line in date order (LineType 1 the stock now, 2 the documents, 3 the closing stock at the horizon).
+-- DocumentType 7 is the stock now (stock on hand, less stock in the reporting grades when a list is given),
+-- 1 a sales order line not yet despatched (9 when its status is the sales forecast one, NumField1 9), 2 a
+-- purchase order line not yet received (10 when its status is the forecast one, NumField1 5), 4 a
+-- manufacturing job's quantity still to complete and 3 its components still to pick, 6 a batch card's
+-- quantity still to complete and 5 its components still to use (12 and 11 for forecast batch cards, status
+-- NumField1 4 or 7), 8 the closing stock. Sales and purchases count up to @UpToDate, jobs and batch cards
+-- up to @UpToDateMFG; forecast documents only with @IncludeForecast 1. StockIn is positive, StockOut
+-- negative; NetStockAmt runs over the rows in the caller's order, NetTotalQty adds the work in progress,
+-- WorstCaseStock (with @ShowWorstCase 1) counts nothing coming in after the stock now. A product with no
+-- document in the horizon gives rows only with @ShowNonZero 1 and stock not zero; with @BelowMinOnly 1,
+-- only a product whose running stock falls below its minimum gives rows. Jobs carry their run reference
+-- with @ByRunReference 1.
+CREATE FUNCTION dbo.GetProductForecast (@ProductID INT, @WarehouseID INT, @UpToDate DATETIME, @UpToDateMFG DATETIME, @LanguageID INT,
+    @BelowMinOnly INT, @ShowWorstCase INT, @IncludeForecast INT, @ShowNonZero INT, @ReportingGrades NVARCHAR(4000), @ByRunReference INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH Documents ([ID], [DocumentID], [DocumentType], [LineType], [OrderNo], [OrderDate], [ETADate], [CustomerID], [CustomerCode], [CustomerDesc],
+                    [Reference], [StatusID], [StockIn], [StockOut], [IsPurchOrder], [RunReference], [WorkCentreDesc], [TopScheduledStartDate], [TopScheduledFinishDate]) AS (
+        SELECT SOL.[ID], SO.[ID], CASE WHEN P_Status.[NumField1] = 9 THEN 9 ELSE 1 END, 2, SO.[OrderNo], SO.[OrderDate], SO.[DeliveryDate],
+               SO.[CustomerID], Debtor.[DebtorNo], Debtor.[DebtorName], SO.[Reference], SO.[OperationalStatusID],
+               0, 0 - (SOL.[SOHQtyOrdered] - SOL.[SOHQtyShipped]), 0, '', '', NULL, NULL
+        FROM [SalesOrderLine] AS SOL
+        INNER JOIN [SalesOrder] AS SO ON SO.[ID] = SOL.[SalesOrderID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = SO.[OperationalStatusID]
+        LEFT JOIN [Debtor] ON Debtor.[ID] = SO.[CustomerID]
+        WHERE SOL.[ProductID] = @ProductID AND SOL.[WarehouseID] = @WarehouseID AND SO.[DespatchDate] IS NULL
+          AND ISNULL(P_Status.[NumField1], 0) <> 8 AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 9)
+          AND SOL.[SOHQtyOrdered] > SOL.[SOHQtyShipped] AND SO.[DeliveryDate] <= @UpToDate
+        UNION ALL
+        SELECT POL.[ID], PO.[ID], CASE WHEN P_Status.[NumField1] = 5 THEN 10 ELSE 2 END, 2, PO.[OrderNo], PO.[OrderDate], ISNULL(POL.[ETADate], POL.[OriginalDate]),
+               PO.[SupplierID], Creditor.[Code], Creditor.[Name], PO.[Reference], PO.[StatusID],
+               POL.[SOHQtyOrdered] - POL.[SOHQtyReceived], 0, 1, '', '', NULL, NULL
+        FROM [PurchaseOrderLine] AS POL
+        INNER JOIN [PurchaseOrder] AS PO ON PO.[ID] = POL.[PurchaseOrderID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = PO.[StatusID]
+        LEFT JOIN [Creditor] ON Creditor.[ID] = PO.[SupplierID]
+        WHERE POL.[ProductID] = @ProductID AND PO.[WarehouseID] = @WarehouseID
+          AND (P_Status.[NumField1] IN (1, 4, 6) OR (@IncludeForecast = 1 AND P_Status.[NumField1] = 5))
+          AND POL.[SOHQtyOrdered] > POL.[SOHQtyReceived] AND ISNULL(POL.[ETADate], POL.[OriginalDate]) <= @UpToDate
+        UNION ALL
+        SELECT Job.[ID], Job.[ID], 4, 2, Job.[JobNumber], Job.[JobDate], ISNULL(Job.[ScheduledFinishDate], Job.[DateRequired]),
+               0, '', '', Job.[Notes], Job.[StatusID], Job.[Quantity] - Job.[CompletedQuantity], 0, 0,
+               CASE WHEN @ByRunReference = 1 THEN ISNULL(Job.[RunReference], '') ELSE '' END, ISNULL(WorkCentre.[Description], ''),
+               TopJob.[ScheduledStartDate], TopJob.[ScheduledFinishDate]
+        FROM [MFG_Job] AS Job
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Job.[StatusID]
+        LEFT JOIN [MFG_WorkCentre] AS WorkCentre ON WorkCentre.[ID] = Job.[WorkCentreID]
+        LEFT JOIN [MFG_Job] AS TopJob ON TopJob.[ID] = Job.[TopMostJobID]
+        WHERE Job.[ProductID] = @ProductID AND ISNULL(NULLIF(Job.[FGWarehouseID], 0), Job.[WarehouseID]) = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 6) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 7)
+          AND Job.[Quantity] > Job.[CompletedQuantity] AND ISNULL(Job.[ScheduledFinishDate], Job.[DateRequired]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Part.[ID], Job.[ID], 3, 2, Job.[JobNumber], Job.[JobDate], ISNULL(Job.[ScheduledStartDate], Job.[DateRequired]),
+               0, '', '', Job.[Notes], Job.[StatusID], 0,
+               0 - (Part.[SOHQuantity] - ISNULL((SELECT SUM(Used.[PickedQty]) FROM [MFG_JobPartsUsed] AS Used WHERE Used.[JobID] = Job.[ID] AND Used.[ProductID] = Part.[ProductID]), 0)), 0,
+               CASE WHEN @ByRunReference = 1 THEN ISNULL(Job.[RunReference], '') ELSE '' END, ISNULL(WorkCentre.[Description], ''),
+               TopJob.[ScheduledStartDate], TopJob.[ScheduledFinishDate]
+        FROM [MFG_JobProcess] AS Part
+        INNER JOIN [MFG_Job] AS Job ON Job.[ID] = Part.[JobID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Job.[StatusID]
+        LEFT JOIN [MFG_WorkCentre] AS WorkCentre ON WorkCentre.[ID] = Job.[WorkCentreID]
+        LEFT JOIN [MFG_Job] AS TopJob ON TopJob.[ID] = Job.[TopMostJobID]
+        WHERE Part.[ProductID] = @ProductID AND Part.[TopLevel] = 0 AND Job.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 6) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 7)
+          AND Part.[SOHQuantity] > ISNULL((SELECT SUM(Used.[PickedQty]) FROM [MFG_JobPartsUsed] AS Used WHERE Used.[JobID] = Job.[ID] AND Used.[ProductID] = Part.[ProductID]), 0)
+          AND ISNULL(Job.[ScheduledStartDate], Job.[DateRequired]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Card.[ID], Card.[ID], CASE WHEN P_Status.[NumField1] IN (4, 7) THEN 12 ELSE 6 END, 2, Card.[BatchNumber], Card.[EnteredDate], ISNULL(Card.[ScheduledEndDate], Card.[ScheduledDate]),
+               0, '', '', '', Card.[StatusID], dbo.ConvertToProductUOM(Card.[ProductID], Card.[UOMID], Card.[Quantity] - ISNULL(Card.[QtyCompleted], 0)), 0, 0, '', '', NULL, NULL
+        FROM [FML_BatchCard] AS Card
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Card.[StatusID]
+        WHERE Card.[ProductID] = @ProductID AND Card.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 2, 5) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) NOT IN (4, 7))
+          AND Card.[Quantity] > ISNULL(Card.[QtyCompleted], 0) AND ISNULL(Card.[ScheduledEndDate], Card.[ScheduledDate]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Line.[ID], Card.[ID], CASE WHEN P_Status.[NumField1] IN (4, 7) THEN 11 ELSE 5 END, 2, Card.[BatchNumber], Card.[EnteredDate], Card.[ScheduledDate],
+               0, '', '', '', Card.[StatusID], 0, 0 - (ISNULL(Line.[SOHStdQuantity], 0) - Line.[SOHStdQtyCompleted]), 0, '', '', NULL, NULL
+        FROM [FML_BatchCardLine] AS Line
+        INNER JOIN [FML_BatchCard] AS Card ON Card.[ID] = Line.[BatchCardID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Card.[StatusID]
+        WHERE Line.[ProductID] = @ProductID AND Card.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 2, 5) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) NOT IN (4, 7))
+          AND ISNULL(Line.[SOHStdQuantity], 0) > Line.[SOHStdQtyCompleted] AND Card.[ScheduledDate] <= @UpToDateMFG
+    ),
+    Stock ([ProductID], [SOHQty], [WIPQty], [MinStockLevel], [MaxStockLevel], [MinOrderQty], [OrderMultiple], [LeadTime]) AS (
+        SELECT PW.[ProductID],
+               PW.[SOHQty] - CASE WHEN ISNULL(@ReportingGrades, '') = '' THEN 0
+                                  ELSE ISNULL((SELECT SUM(BB.[SOHQty]) FROM [WMS_ProdWHBatchBin] AS BB
+                                               WHERE BB.[ProductID] = PW.[ProductID] AND BB.[WarehouseID] = PW.[WarehouseID]
+                                                 AND ',' + @ReportingGrades + ',' LIKE '%,' + CAST(BB.[GradeID] AS NVARCHAR(20)) + ',%'), 0) END,
+               PW.[WIPQty], PW.[MinStockLevel], PW.[MaxStockLevel], PW.[MinOrderQty], PW.[OrderMultiple], PW.[LeadTime]
+        FROM [WMS_ProdWH] AS PW
+        WHERE PW.[ProductID] = @ProductID AND PW.[WarehouseID] = @WarehouseID
+          AND (EXISTS (SELECT [ID] FROM Documents) OR (@ShowNonZero = 1 AND PW.[SOHQty] <> 0))
+    ),
+    Lines AS (
+        SELECT 0 AS [ID], 0 AS [DocumentID], 7 AS [DocumentType], 1 AS [LineType], '' AS [OrderNo], NULL AS [OrderDate], NULL AS [ETADate],
+               0 AS [CustomerID], '' AS [CustomerCode], '' AS [CustomerDesc], '' AS [Reference], 0 AS [StatusID],
+               Stock.[SOHQty] AS [StockIn], 0 AS [StockOut], 0 AS [IsPurchOrder], '' AS [RunReference], '' AS [WorkCentreDesc],
+               NULL AS [TopScheduledStartDate], NULL AS [TopScheduledFinishDate]
+        FROM Stock
+        UNION ALL
+        SELECT Documents.* FROM Documents CROSS JOIN Stock
+        UNION ALL
+        SELECT 0, 0, 8, 3, '', NULL, @UpToDate, 0, '', '', '', 0, 0, 0, 0, '', '', NULL, NULL FROM Stock
+    ),
+    Running AS (
+        SELECT Lines.*, Stock.[ProductID], Stock.[WIPQty] AS [NetWIPQty], Stock.[MinStockLevel], Stock.[MaxStockLevel], Stock.[MinOrderQty],
+               Stock.[OrderMultiple], Stock.[LeadTime],
+               SUM(Lines.[StockIn] + Lines.[StockOut]) OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
+                   Lines.[OrderDate], Lines.[OrderNo], Lines.[ID] ROWS UNBOUNDED PRECEDING) AS [NetStockAmt],
+               SUM(CASE WHEN @ShowWorstCase = 1 AND Lines.[LineType] = 2 THEN Lines.[StockOut] ELSE Lines.[StockIn] + Lines.[StockOut] END)
+                   OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
+                   Lines.[OrderDate], Lines.[OrderNo], Lines.[ID] ROWS UNBOUNDED PRECEDING) AS [WorstCaseStock]
+        FROM Lines CROSS JOIN Stock
+    )
+    SELECT Running.[ID], Running.[DocumentID], Running.[DocumentType], Running.[LineType], Running.[OrderNo], Running.[OrderDate], Running.[ETADate],
+           Running.[CustomerID], Running.[CustomerCode], Running.[CustomerDesc], Running.[Reference],
+           ISNULL(Param_ML.[Description], ISNULL(P_Status.[Description], '')) AS [StatusDesc],
+           Running.[StockIn], Running.[StockOut], 0 AS [WIPQty], Running.[NetWIPQty], Running.[NetStockAmt],
+           Running.[NetStockAmt] + Running.[NetWIPQty] AS [NetTotalQty], Running.[WorstCaseStock], Running.[ProductID],
+           Running.[MinStockLevel], Running.[MaxStockLevel], Running.[MinOrderQty], Running.[OrderMultiple], Running.[LeadTime],
+           Running.[IsPurchOrder], Running.[RunReference], '' AS [ChassisNumber], Running.[WorkCentreDesc],
+           Running.[TopScheduledStartDate], Running.[TopScheduledFinishDate]
+    FROM Running
+    LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Running.[StatusID]
+    LEFT JOIN [Param_ML] ON Param_ML.[ParamID] = P_Status.[ID] AND Param_ML.[LanguageID] = @LanguageID
+    WHERE @BelowMinOnly = 0 OR EXISTS (SELECT [ID] FROM Running AS Low WHERE Low.[NetStockAmt] < Low.[MinStockLevel])
+GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
 -- Aged trial balances (clsDebtorTransaction.GetAgeings and GetAgeingsFull, clsCreditorTransaction.GetAgeings): each

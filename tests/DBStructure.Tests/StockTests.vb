@@ -238,4 +238,54 @@ Public Class StockTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TheForecastFindsTheDayASalesOrderTakesStockBelowItsMinimum()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        Dim dteDelivery As Date = Today.AddDays(3)
+        With typConnection.dbcConnector
+            Dim colOrder As New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@Delivery", dteDelivery}, {"@Later", Today.AddDays(20)}}
+            Assert.True(.ExecSQL("UPDATE [WMS_ProdWH] SET [MinStockLevel] = 5", colOrder))
+            For Each sDate As String In {"@Delivery", "@Later"}
+                Assert.True(.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [WarehouseID], [DeliveryDate]) VALUES ('S1', @WarehouseID, " & sDate & ")", colOrder))
+                colOrder("@OrderID") = .Identity
+                Assert.True(.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID], [SOHQtyOrdered]) VALUES (@OrderID, @ProductID, @WarehouseID, 8)", colOrder))
+            Next
+        End With
+
+        Dim dteLow As Date = New clsStockForecast().GetProductForecastLowStockDate(typConnection, lIDs(2), lIDs(0), Today.AddDays(10), False, True)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(dteDelivery, dteLow)
+        Dim rowProdWH As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [EstimatedLowStockDate], [EstimatedLowStockQty] FROM [WMS_ProdWH]").Tables(0).Rows(0)
+        Assert.Equal(dteDelivery, CDate(rowProdWH("EstimatedLowStockDate")))
+        Assert.Equal(2D, CDec(rowProdWH("EstimatedLowStockQty")))
+    End Sub
+
+    <Fact>
+    Public Sub TheForecastRunsTheStockThroughEachOpenPurchaseAndSalesOrderInDateOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        With typConnection.dbcConnector
+            Dim colOrder As New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@Day2", Today.AddDays(2)}, {"@Day3", Today.AddDays(3)},
+                {"@StatusID", TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_STATUS", "ENTERED", ePurchaseOrderStatus.Entered)}}
+            Assert.True(.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [WarehouseID], [DeliveryDate]) VALUES ('S1', @WarehouseID, @Day3)", colOrder))
+            colOrder("@OrderID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID], [SOHQtyOrdered], [SOHQtyShipped]) VALUES (@OrderID, @ProductID, @WarehouseID, 9, 1)", colOrder))
+            Assert.True(.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo], [WarehouseID], [StatusID]) VALUES ('P1', @WarehouseID, @StatusID)", colOrder))
+            colOrder("@OrderID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [PurchaseOrderLine] ([PurchaseOrderID], [ProductID], [SOHQtyOrdered], [ETADate]) VALUES (@OrderID, @ProductID, 5, @Day2)", colOrder))
+        End With
+
+        Dim dtvForecast As DataView = New clsStockForecast().GetForecastData(lIDs(2), 0, 0, lIDs(0), 0, Today.AddDays(10), Today, Today.AddDays(10), False, False, False, False,
+                                                                              False, False, False, False, True, 0, 0, False, False, Nothing, False, False, "", typConnection)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Dim lstRows = dtvForecast.Cast(Of DataRowView)().ToList()
+        Assert.Equal({7, 2, 1, 8}, lstRows.Select(Function(r) CInt(r("DocumentType"))).ToArray())
+        Assert.Equal({10D, 15D, 7D, 7D}, lstRows.Select(Function(r) CDec(r("NetStockAmt"))).ToArray())
+        Assert.Equal("P1", lstRows(1)("OrderNo").ToString)
+        Assert.Equal("APPLE", lstRows(0)("ProductCode").ToString)
+    End Sub
+
 End Class
