@@ -5,7 +5,9 @@
 ' list, + joining text, UPDATE ... SET [T.]c ... FROM and DELETE a FROM that name the target in the FROM (by the table or an alias),
 ' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
 ' CROSS / OUTER APPLY, FOR XML PATH(''), STRING_AGG ... WITHIN GROUP, WHILE and cursors, variables set inside a statement, the database's functions and EXEC of its
-' procedures (TSqlRoutines)). SQLite runs the result.
+' procedures (TSqlRoutines), TOP 100 PERCENT, #temporary tables and SELECT ... INTO, SYS.OBJECTS, sysobjects and syscomments, ALTER VIEW,
+' a select item T.col named col for ORDER BY, text written from a date compared with a column as a date). SQLite runs the result; the
+' types SQL Server gives a SELECT's expressions (CAST, CONVERT, functions, ISNULL) go with the statement (ColumnTypes).
 
 Friend Enum TokenKind
     Space
@@ -56,6 +58,8 @@ Friend Enum StatementKind
     [While]
     ''' <summary>A cursor's DECLARE (Sql: its SELECT), OPEN, FETCH [NEXT] (Variables: INTO), CLOSE or DEALLOCATE (Routine), of Cursor.</summary>
     Cursor
+    ''' <summary>SELECT ... INTO table: the table (Routine) is made with the SELECT's columns (Sql, without INTO) and takes its rows.</summary>
+    SelectInto
 End Enum
 
 ''' <summary>One statement of a batch: SQL for SQLite, or a variable step the command does itself.</summary>
@@ -72,6 +76,14 @@ Friend Class TSqlStatement
     Public Arguments As New List(Of TSqlArgument)
     ''' <summary>For a cursor's statements: the cursor's name.</summary>
     Public Cursor As String
+    ''' <summary>
+    ''' For a SELECT, each item of its list: the T-SQL type SQL Server gives it where SQLite's result carries none
+    ''' (CAST or CONVERT to a type; "@function F" for the database's function F; "@probe k" for ISNULL of a column,
+    ''' whose declared type is column k of TypeProbe), "*" for a star, else Nothing. Nothing where no item has one.
+    ''' </summary>
+    Public ColumnTypes As List(Of String)
+    ''' <summary>SELECT of the columns that ISNULL items take their type from, over the statement's FROM, with no rows.</summary>
+    Public TypeProbe As String
 End Class
 
 Friend Module TSqlBatch
@@ -514,6 +526,20 @@ Friend Module TSqlBatch
             Return st
         End If
 
+        If tokFirst.IsWord("ALTER") AndAlso lstTokens(NextSignificant(lstTokens, iFirst)).IsWord("VIEW") Then
+            ' ALTER VIEW v AS ...: SQLite alters no view; it is made anew.
+            Dim iName = NextSignificant(lstTokens, NextSignificant(lstTokens, iFirst))
+            Dim iAfter = iName
+            TSqlRoutines.ReadName(lstTokens, iAfter)
+            Dim lstCreate As New List(Of Token)(lstTokens)
+            lstCreate(iFirst) = New Token(TokenKind.Word, "CREATE")
+            st.Kind = StatementKind.IfElse
+            st.Sql = "SELECT 1"
+            st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = Rewrite(Tokenize("DROP VIEW IF EXISTS " & Join(lstTokens, iName, iAfter)))})
+            st.ThenPart.Add(New TSqlStatement With {.Kind = StatementKind.Sql, .Sql = Rewrite(lstCreate)})
+            Return st
+        End If
+
         If tokFirst.IsWord("DROP") Then
             Dim stDrop = TSqlRoutines.DropStatement(lstTokens, iFirst)
             If stDrop IsNot Nothing Then Return stDrop
@@ -526,6 +552,17 @@ Friend Module TSqlBatch
         End If
 
         If tokFirst.IsWord("SELECT") Then
+            Dim iInto = SelectInto(lstTokens, iFirst)
+            If iInto >= 0 Then
+                Dim iTarget = NextSignificant(lstTokens, iInto)
+                Dim lstSelect As New List(Of Token)(lstTokens)
+                lstSelect.RemoveRange(iInto, iTarget - iInto + 1)
+                st.Kind = StatementKind.SelectInto
+                st.Routine = Rewrite(lstTokens.GetRange(iTarget, 1)).Trim()
+                st.Sql = Rewrite(lstSelect)
+                ReadColumnTypes(lstSelect, st)
+                Return st
+            End If
             Dim iItem = FirstSelectItem(lstTokens, iFirst)
             If iItem >= 0 AndAlso lstTokens(iItem).Text.StartsWith("@") AndAlso NextSignificant(lstTokens, iItem) >= 0 AndAlso lstTokens(NextSignificant(lstTokens, iItem)).IsSymbol("=") Then
                 st.Kind = StatementKind.SelectVariables
@@ -562,7 +599,133 @@ Friend Module TSqlBatch
 
         st.Kind = StatementKind.Sql
         st.Sql = Rewrite(lstTokens)
+        If tokFirst.IsWord("SELECT", "WITH") Then ReadColumnTypes(lstTokens, st)
         Return st
+    End Function
+
+    ''' <summary>The INTO of SELECT list INTO table FROM ..., at the SELECT's own level; -1 where there is none.</summary>
+    Private Function SelectInto(lst As List(Of Token), iSelect As Integer) As Integer
+        Dim iDepth As Integer = 0
+        For j As Integer = iSelect + 1 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsWord("FROM", "UNION", "WHERE") Then Return -1
+            If iDepth = 0 AndAlso lst(j).IsWord("INTO") Then Return j
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>
+    ''' The types of the outer SELECT's items that SQL Server types and SQLite doesn't (TSqlStatement.ColumnTypes):
+    ''' SQLite gives an expression's value with no declared type, where SQL Server gives CAST's or CONVERT's type,
+    ''' a function's RETURNS type, and ISNULL its first argument's type.
+    ''' </summary>
+    Private Sub ReadColumnTypes(lst As List(Of Token), st As TSqlStatement)
+        Dim iSelect As Integer = -1, iDepth As Integer = 0
+        For j As Integer = 0 To lst.Count - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsWord("SELECT") Then iSelect = j : Exit For
+        Next
+        If iSelect < 0 Then Exit Sub
+        Dim lstTypes As New List(Of String)
+        Dim lstProbe As New List(Of List(Of Token))
+        Dim iFrom As Integer = -1
+        Dim iItem = FirstSelectItem(lst, iSelect)
+        While iItem >= 0
+            Dim iEnd As Integer = lst.Count
+            Dim bMore As Boolean = False
+            iDepth = 0
+            For j As Integer = iItem To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth < 0 OrElse (iDepth = 0 AndAlso lst(j).IsWord(_SelectListEnds)) Then iEnd = j : Exit For
+                If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iEnd = j : bMore = True : Exit For
+            Next
+            lstTypes.Add(ItemType(lst.GetRange(iItem, iEnd - iItem), lstProbe))
+            If Not bMore Then
+                If iEnd < lst.Count AndAlso lst(iEnd).IsWord("FROM") Then iFrom = iEnd
+                Exit While
+            End If
+            iItem = NextSignificant(lst, iEnd)
+        End While
+        If lstTypes.TrueForAll(Function(s) s Is Nothing OrElse s = "*") Then Exit Sub
+        st.ColumnTypes = lstTypes
+        If lstProbe.Count = 0 Then Exit Sub
+        ' The probe's FROM runs to the statement's ORDER BY (which may name the list's aliases) or next SELECT.
+        Dim lstProbeSql As New List(Of Token) From {New Token(TokenKind.Word, "SELECT"), New Token(TokenKind.Space, " ")}
+        For k As Integer = 0 To lstProbe.Count - 1
+            If k > 0 Then lstProbeSql.Add(New Token(TokenKind.Symbol, ","))
+            lstProbeSql.AddRange(lstProbe(k))
+        Next
+        If iFrom >= 0 Then
+            Dim iTo As Integer = lst.Count
+            iDepth = 0
+            For j As Integer = iFrom To lst.Count - 1
+                If lst(j).IsSymbol("(") Then iDepth += 1
+                If lst(j).IsSymbol(")") Then iDepth -= 1
+                If iDepth = 0 AndAlso lst(j).IsWord("ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION") Then iTo = j : Exit For
+            Next
+            lstProbeSql.Add(New Token(TokenKind.Space, " "))
+            lstProbeSql.AddRange(lst.GetRange(iFrom, iTo - iFrom))
+        End If
+        st.TypeProbe = Rewrite(lstProbeSql) & " LIMIT 0"
+    End Sub
+
+    ''' <summary>The type of one item of a SELECT list ([alias =] expression [[AS] alias]), as ColumnTypes holds it.</summary>
+    Private Function ItemType(lstItem As List(Of Token), lstProbe As List(Of List(Of Token))) As String
+        Dim iStart = NextSignificant(lstItem, -1)
+        If iStart < 0 Then Return Nothing
+        Dim iLast = PrevSignificant(lstItem, lstItem.Count)
+        If lstItem(iLast).IsSymbol("*") Then Return "*"
+        Dim iEquals = NextSignificant(lstItem, iStart)
+        If (lstItem(iStart).Kind = TokenKind.Name OrElse (lstItem(iStart).Kind = TokenKind.Word AndAlso Not lstItem(iStart).Text.StartsWith("@"))) AndAlso
+           iEquals >= 0 AndAlso lstItem(iEquals).IsSymbol("=") Then iStart = NextSignificant(lstItem, iEquals)
+        Dim iEnd = TermEnd(lstItem, iStart)
+        If iEnd < 0 Then Return Nothing
+        ' Nothing may follow the term but its alias.
+        Dim iAfter = NextSignificant(lstItem, iEnd)
+        If iAfter >= 0 AndAlso lstItem(iAfter).IsWord("AS") Then iAfter = NextSignificant(lstItem, iAfter)
+        If iAfter >= 0 AndAlso iAfter <> iLast Then Return Nothing
+        Return TermType(lstItem.GetRange(iStart, iEnd - iStart + 1), False, lstProbe)
+    End Function
+
+    ''' <summary>
+    ''' The type of a term: CAST's or CONVERT's type, a database function's, GETDATE's, ISNULL's first argument's and DATEADD's date's; of a
+    ''' column only as that argument (bColumn), for elsewhere SQLite gives a column's declared type itself.
+    ''' </summary>
+    Private Function TermType(lstTerm As List(Of Token), bColumn As Boolean, lstProbe As List(Of List(Of Token))) As String
+        Dim iFirst = NextSignificant(lstTerm, -1)
+        Dim iOpen = lstTerm.FindIndex(Function(t) t.IsSymbol("("))
+        If iOpen < 0 Then
+            If Not bColumn OrElse lstTerm(iFirst).Text.StartsWith("@") OrElse Not (lstTerm(iFirst).Kind = TokenKind.Name OrElse lstTerm(iFirst).Kind = TokenKind.Word) Then Return Nothing
+            lstProbe.Add(lstTerm)
+            Return "@probe " & (lstProbe.Count - 1)
+        End If
+        Dim iClose = MatchingParen(lstTerm, iOpen)
+        Dim lstArgs = SplitTopLevel(lstTerm, iOpen + 1, iClose - 1)
+        If lstTerm(iFirst).IsWord("CAST") Then
+            Dim lstArg = lstArgs(0)
+            Dim iAs = lstArg.FindLastIndex(Function(t) t.IsWord("AS"))
+            If iAs < 0 Then Return Nothing
+            Return lstArg(NextSignificant(lstArg, iAs)).Text
+        ElseIf lstTerm(iFirst).IsWord("CONVERT") Then
+            Return lstArgs(0)(NextSignificant(lstArgs(0), -1)).Text
+        ElseIf lstTerm(iFirst).IsWord("GETDATE") Then
+            Return "DATETIME"
+        ElseIf (lstTerm(iFirst).IsWord("ISNULL") AndAlso lstArgs.Count = 2) OrElse (lstTerm(iFirst).IsWord("DATEADD") AndAlso lstArgs.Count = 3) Then
+            ' ISNULL(x, y) and DATEADD(part, n, x) take x's type.
+            Dim lstArg = lstArgs(If(lstArgs.Count = 3, 2, 0))
+            Dim iArg = NextSignificant(lstArg, -1)
+            If iArg < 0 OrElse TermEnd(lstArg, iArg) <> PrevSignificant(lstArg, lstArg.Count) Then Return Nothing
+            Return TermType(lstArg.GetRange(iArg, lstArg.Count - iArg), True, lstProbe)
+        End If
+        Dim iDot = NextSignificant(lstTerm, iFirst)
+        If iDot >= 0 AndAlso lstTerm(iDot).IsSymbol(".") AndAlso TSqlRoutines.PlainName(lstTerm(iFirst).Text).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then
+            Dim iName = iFirst
+            Return "@function " & TSqlRoutines.ReadName(lstTerm, iName)
+        End If
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -742,6 +905,7 @@ Friend Module TSqlBatch
         End If
 
         If iFirst >= 0 Then RewriteAssignments(lst, iFirst)
+        RewriteDateTextComparisons(lst)
         RewriteApply(lst)
         RewriteForXmlPath(lst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("UPDATE") Then RewriteUpdateFrom(lst, iFirst)
@@ -757,6 +921,9 @@ Friend Module TSqlBatch
                 ' '2024-01-31T10:00:00.000': SQL Server reads it as a date; SQLite compares dates as
                 ' text, so it takes the form GETDATE and the parameters give, with a space.
                 lst(i) = New Token(TokenKind.Text, tok.Text.Replace("T", " "))
+            ElseIf tok.Kind = TokenKind.Word AndAlso tok.Text.StartsWith("#") Then
+                ' #T: a temporary table, which SQLite finds by its name before the database's own.
+                lst(i) = New Token(TokenKind.Name, "[" & tok.Text & "]")
             ElseIf tok.IsWord("@@IDENTITY") Then
                 lst(i) = New Token(TokenKind.Word, "last_insert_rowid()")
             ElseIf tok.IsWord("@@ROWCOUNT") Then
@@ -775,7 +942,11 @@ Friend Module TSqlBatch
                    iNext >= 0 AndAlso lst(iNext).IsSymbol(".") Then
                 Dim iName = NextSignificant(lst, iNext)
                 Dim iParen = If(iName >= 0, NextSignificant(lst, iName), -1)
-                If iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then
+                Dim iBefore = PrevSignificant(lst, i)
+                If iParen >= 0 AndAlso lst(iParen).IsSymbol("(") AndAlso iBefore >= 0 AndAlso lst(iBefore).IsWord("FROM", "JOIN") Then
+                    ' A table function that the database doesn't hold (those it holds are its SELECT by now).
+                    Throw New InvalidOperationException("Invalid object name 'dbo." & TSqlRoutines.PlainName(lst(iName).Text) & "': the database defines no table function of that name.")
+                ElseIf iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then
                     ' dbo.F(args): a scalar function of the database, which the SQLite function TSQL_CALL runs.
                     Dim lstCall As New List(Of Token) From {New Token(TokenKind.Word, "TSQL_CALL"), New Token(TokenKind.Symbol, "("),
                                                             New Token(TokenKind.Text, "'" & TSqlRoutines.PlainName(lst(iName).Text).Replace("'", "''") & "'")}
@@ -890,6 +1061,17 @@ Friend Module TSqlBatch
                 lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
                 lst.Insert(i, New Token(TokenKind.Word, "(SELECT m.name AS name, m.rowid AS object_id FROM sqlite_master AS m WHERE m.type = 'table' " &
                                                         "AND m.name NOT LIKE 'sqlite!_%' ESCAPE '!' AND m.name <> '" & TSqlRoutines.RoutineTable & "')"))
+            ElseIf tok.IsWord("SYS") AndAlso iNext >= 0 AndAlso lst(iNext).IsSymbol(".") AndAlso
+                   NextSignificant(lst, iNext) >= 0 AndAlso lst(NextSignificant(lst, iNext)).IsWord("OBJECTS") Then
+                lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
+                lst.Insert(i, New Token(TokenKind.Word, SysObjects))
+            ElseIf tok.IsWord("SYSOBJECTS") AndAlso Not bCall Then
+                ' sysobjects: SQL Server's older catalogue of the same objects (id, xtype, category).
+                lst(i) = New Token(TokenKind.Word, "(SELECT o.name AS name, o.object_id AS id, o.type AS xtype, o.type AS type, 0 AS category, o.create_date AS crdate FROM " & SysObjects & " AS o)")
+            ElseIf tok.IsWord("SYSCOMMENTS") AndAlso Not bCall Then
+                ' syscomments: the text of each view, trigger and routine (SQLite's text of a view or trigger).
+                lst(i) = New Token(TokenKind.Word, "(SELECT m.rowid AS id, m.sql AS text FROM sqlite_master AS m WHERE m.type IN ('view', 'trigger') " &
+                                                   "UNION ALL SELECT " & RoutineObjectBase & " + r.rowid, r.[Definition] FROM [" & TSqlRoutines.RoutineTable & "] AS r)")
             ElseIf tok.IsWord("COL_LENGTH") AndAlso bCall Then
                 ' COL_LENGTH('T', 'C'): NULL when T has no column C; SQLite keeps no byte length, so a
                 ' column that exists gives 1.
@@ -919,6 +1101,76 @@ Friend Module TSqlBatch
         If bCreateTable Then RewriteColumns(lst)
         RewriteConcatenation(lst)
         Return Join(lst, 0, lst.Count - 1)
+    End Function
+
+    ''' <summary>The object_id of the routine in row r of StandIn_Routines: this plus r, apart from SQLite's own objects' row numbers.</summary>
+    Private Const RoutineObjectBase As Integer = 1000000
+
+    ''' <summary>
+    ''' SYS.OBJECTS: each table (U), view (V) and trigger (TR) of SQLite's catalogue (not SQLite's own, nor StandIn_Routines),
+    ''' and each procedure (P) and function (FN, IF, TF) of the database, with its name, object_id and dates.
+    ''' </summary>
+    Private ReadOnly SysObjects As String = "(SELECT m.name AS name, m.rowid AS object_id, CASE m.type WHEN 'table' THEN 'U' WHEN 'view' THEN 'V' ELSE 'TR' END AS type, " &
+                                            "NULL AS create_date, NULL AS modify_date FROM sqlite_master AS m WHERE m.type IN ('table', 'view', 'trigger') " &
+                                            "AND m.name NOT LIKE 'sqlite!_%' ESCAPE '!' AND m.name <> '" & TSqlRoutines.RoutineTable & "' " &
+                                            "UNION ALL SELECT r.[Name], " & RoutineObjectBase & " + r.rowid, r.[Type], r.[Created], r.[Created] FROM [" & TSqlRoutines.RoutineTable & "] AS r)"
+
+    Private ReadOnly _Comparisons As String() = {"<", ">", "<=", ">=", "=", "<>", "!="}
+
+    ''' <summary>
+    ''' column op (... CONVERT(varchar, x, style) ...): SQL Server reads the text as a date where the column is a datetime;
+    ''' the text becomes TSQL_ASDATEOF(column, text), the stand-in's form of a date where the column's value is one.
+    ''' </summary>
+    Private Sub RewriteDateTextComparisons(lst As List(Of Token))
+        For i As Integer = lst.Count - 1 To 0 Step -1
+            If lst(i).Kind <> TokenKind.Symbol OrElse Array.IndexOf(_Comparisons, lst(i).Text) < 0 Then Continue For
+            Dim iLeftEnd = PrevSignificant(lst, i)
+            Dim iLeft = TermStart(lst, iLeftEnd)
+            Dim iRight = NextSignificant(lst, i)
+            Dim iRightEnd = TermEnd(lst, iRight)
+            If iLeft < 0 OrElse iRightEnd < 0 Then Continue For
+            ' An = that sets a column or names an item (SET c = ..., SELECT a = ...) compares nothing.
+            Dim iBefore = PrevSignificant(lst, iLeft)
+            If lst(i).Text = "=" AndAlso (iBefore < 0 OrElse Not (lst(iBefore).IsWord("WHERE", "ON", "AND", "OR", "WHEN", "NOT", "HAVING") OrElse lst(iBefore).IsSymbol("("))) Then Continue For
+            Dim iText As Integer, iTextEnd As Integer, iColumn As Integer, iColumnEnd As Integer
+            If IsDateText(lst, iRight, iRightEnd) AndAlso IsColumnReference(lst, iLeft, iLeftEnd) Then
+                iText = iRight : iTextEnd = iRightEnd : iColumn = iLeft : iColumnEnd = iLeftEnd
+            ElseIf IsDateText(lst, iLeft, iLeftEnd) AndAlso IsColumnReference(lst, iRight, iRightEnd) Then
+                iText = iLeft : iTextEnd = iLeftEnd : iColumn = iRight : iColumnEnd = iRightEnd
+            Else
+                Continue For
+            End If
+            Dim lstColumn = lst.GetRange(iColumn, iColumnEnd - iColumn + 1)
+            lst.Insert(iTextEnd + 1, New Token(TokenKind.Symbol, ")"))
+            lst.Insert(iText, New Token(TokenKind.Symbol, ","))
+            lst.InsertRange(iText, lstColumn)
+            lst.InsertRange(iText, {New Token(TokenKind.Word, "TSQL_ASDATEOF"), New Token(TokenKind.Symbol, "(")})
+        Next
+    End Sub
+
+    ''' <summary>True where tokens iStart..iEnd hold CONVERT(a text type, x, a style number): a date written as text.</summary>
+    Private Function IsDateText(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        For j As Integer = iStart To iEnd
+            If Not lst(j).IsWord("CONVERT") Then Continue For
+            Dim iOpen = NextSignificant(lst, j)
+            If iOpen < 0 OrElse Not lst(iOpen).IsSymbol("(") Then Continue For
+            Dim lstArgs = SplitTopLevel(lst, iOpen + 1, MatchingParen(lst, iOpen) - 1)
+            If lstArgs.Count = 3 AndAlso lstArgs(0)(NextSignificant(lstArgs(0), -1)).IsWord(_TextTypes) AndAlso
+               lstArgs(2)(NextSignificant(lstArgs(2), -1)).Kind = TokenKind.Number Then Return True
+        Next
+        Return False
+    End Function
+
+    ''' <summary>True where tokens iStart..iEnd name a column ([T.]col), not a variable or a literal.</summary>
+    Private Function IsColumnReference(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        If lst(iStart).Text.StartsWith("@") Then Return False
+        For j As Integer = iStart To iEnd
+            If lst(j).Kind = TokenKind.Space OrElse lst(j).IsSymbol(".") OrElse lst(j).Kind = TokenKind.Name Then Continue For
+            If lst(j).Kind <> TokenKind.Word OrElse lst(j).IsWord(_NotTerms) Then Return False
+            Dim iNext = NextSignificant(lst, j)
+            If iNext >= 0 AndAlso iNext <= iEnd AndAlso lst(iNext).IsSymbol("(") Then Return False
+        Next
+        Return True
     End Function
 
     ''' <summary>The first item of the SELECT list that starts at iSelect, after DISTINCT and TOP n.</summary>
@@ -1170,7 +1422,7 @@ Friend Module TSqlBatch
 
     Private ReadOnly _SelectListEnds As String() = {"FROM", "INTO", "WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "FOR", "OPTION"}
 
-    ''' <summary>In the SELECT list from iSelect, T-SQL's "[alias] = expression" becomes "expression AS [alias]".</summary>
+    ''' <summary>In the SELECT list from iSelect, T-SQL's "[alias] = expression" becomes "expression AS [alias]", and T.col "T.col AS col".</summary>
     Private Sub RewriteAliases(lst As List(Of Token), iSelect As Integer)
         Dim iItem = NextSignificant(lst, iSelect)
         If iItem >= 0 AndAlso lst(iItem).IsWord("DISTINCT", "ALL") Then iItem = NextSignificant(lst, iItem)
@@ -1200,11 +1452,30 @@ Friend Module TSqlBatch
                 lst(iItem) = New Token(TokenKind.Space, " ")
                 lst(iEquals) = New Token(TokenKind.Space, " ")
                 iEnd += 1
+            ElseIf IsQualifiedColumn(lst, iItem, PrevSignificant(lst, iEnd)) Then
+                ' T.col: SQL Server's ORDER BY finds col among the list's names first; SQLite's only among its aliases.
+                lst.Insert(iEnd, New Token(TokenKind.Word, " AS " & lst(PrevSignificant(lst, iEnd)).Text & " "))
+                iEnd += 1
             End If
             If Not bMore Then Exit Sub
             iItem = NextSignificant(lst, iEnd)
         End While
     End Sub
+
+    ''' <summary>True where tokens iStart..iEnd are a column named with its table (T.col, dbo.T.col), and no more.</summary>
+    Private Function IsQualifiedColumn(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean
+        Dim iParts As Integer = 0
+        Dim j As Integer = iStart
+        While True
+            If lst(j).Kind <> TokenKind.Name AndAlso (lst(j).Kind <> TokenKind.Word OrElse lst(j).IsWord(_NotTerms) OrElse lst(j).Text.StartsWith("@")) Then Return False
+            iParts += 1
+            If j = iEnd Then Return iParts > 1
+            Dim iDot = NextSignificant(lst, j)
+            If iDot < 0 OrElse iDot >= iEnd OrElse Not lst(iDot).IsSymbol(".") Then Return False
+            j = NextSignificant(lst, iDot)
+        End While
+        Return False
+    End Function
 
     ''' <summary>Words that end a term of an expression rather than name a column.</summary>
     Private ReadOnly _NotTerms As String() = {"SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "WHEN", "THEN", "ELSE", "CASE", "END",
@@ -1406,6 +1677,18 @@ Friend Module TSqlBatch
         If iTop < 0 OrElse Not lst(iTop).IsWord("TOP") Then Return 0
         Dim iCount = NextSignificant(lst, iTop)
         Dim iCountEnd As Integer = If(lst(iCount).IsSymbol("("), MatchingParen(lst, iCount), iCount)
+        Dim iPercent = NextSignificant(lst, iCountEnd)
+        If iPercent >= 0 AndAlso lst(iPercent).IsWord("PERCENT") Then
+            ' TOP 100 PERCENT: every row, as with no TOP.
+            Dim dPercent As Double
+            If Not Double.TryParse(Join(lst, iCount, iCountEnd).Trim("("c, ")"c, " "c), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dPercent) OrElse dPercent < 100 Then
+                Throw New NotSupportedException("The stand-in takes TOP n PERCENT only for 100 percent: " & Join(lst, iTop, iPercent))
+            End If
+            For j As Integer = iTop To iPercent
+                lst(j) = New Token(TokenKind.Space, " ")
+            Next
+            Return 0
+        End If
         Dim sLimit As String = " LIMIT " & Join(lst, iCount, iCountEnd) & " "
 
         ' The SELECT ends at the ")" that closes its parentheses, or at the statement's end.
