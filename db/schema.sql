@@ -8685,6 +8685,224 @@ RETURN
     LEFT JOIN [Param_ML] ON Param_ML.[ParamID] = P_Status.[ID] AND Param_ML.[LanguageID] = @LanguageID
     WHERE @BelowMinOnly = 0 OR EXISTS (SELECT [ID] FROM Running AS Low WHERE Low.[NetStockAmt] < Low.[MinStockLevel])
 GO
+-- Toll manufacturing: the break-up of a finished product's formula for a quantity made for the customer who
+-- owns the product, one row a component line: its quantity for the runs (a mix line scaled from the
+-- formula's base quantity, the quantity converted into the formula's unit; a packaging or pre-pack line
+-- per finished product), whether the customer supplies it (the component is the customer's own product),
+-- its cost on the date, and the line's cost to the maker (0 for what the customer supplies).
+CREATE FUNCTION dbo.GetTollBreakup (@FinishedProductID INT, @EffectiveDate DATETIME, @FormulaID INT, @ProductQty DECIMAL(18,6),
+    @CustomerID INT, @FormulaQty DECIMAL(18,6), @NoOfRuns INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Breakup.*, CASE WHEN Breakup.[CustomerSupplied] = 1 THEN 0 ELSE Breakup.[Quantity] * Breakup.[UnitCost] END AS [LineCost]
+    FROM (
+        SELECT Line.[ID] AS [FormulaLineID], Line.[ProductID], [Product].[Code] AS [ProductCode], [Product].[LongDescription] AS [ProductDesc],
+               Line.[MixName], Line.[IsPackaging], Line.[UOMID],
+               @NoOfRuns * CASE WHEN Line.[IsPackaging] = 1 OR Line.[IsPrePack] = 1 THEN Line.[Quantity] * @ProductQty
+                                ELSE Line.[Quantity] * ISNULL(@FormulaQty / NULLIF(dbo.ConvertToProductUOM(@FinishedProductID, Formula.[UOMID], 1), 0) / NULLIF(Formula.[BaseQty], 0), 0) END AS [Quantity],
+               CASE WHEN @CustomerID > 0 AND [Product].[CustomerID] = @CustomerID THEN 1 ELSE 0 END AS [CustomerSupplied],
+               dbo.GetProductCost(Line.[ProductID], @EffectiveDate) AS [UnitCost]
+        FROM [FML_FormulaLine] AS Line
+        INNER JOIN [FML_Formula] AS Formula ON Formula.[ID] = Line.[FormulaID]
+        INNER JOIN [Product] ON [Product].[ID] = Line.[ProductID]
+        WHERE Line.[FormulaID] = @FormulaID AND Line.[MixHeading] = 0
+          AND (Line.[ParentProductID] = 0 OR Line.[ParentProductID] = @FinishedProductID)
+    ) AS Breakup
+)
+GO
+-- Storage charges priced: each day (or week from the start date, its largest quantity) the stock of each product in
+-- each bin (dbo.GetStorageChargeDetail, or its _ReceiptDate form for the principal's free days), charged per unit at
+-- the storage pricing code's rate (ST) on that day: the newest price of the code in force that day whose Debtor
+-- key line (a PRICING_TABLE row with NumField1 31) holds the principal's debtor, else one with no debtor, at the
+-- quantity break holding the quantity, else its fixed value. The pallet forms charge each pallet (package held for
+-- storage, entered and not yet despatched, in a bin holding the principal's stock) that day at the pallet code's rate
+-- (STP), and the stock of bins holding no pallet at the ST rate.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_General',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[BinLocationID], Detail.[ProductID], 0 AS [PackageID], 0 AS [PackageTypeID], Detail.[MaxQty] AS [Qty], Detail.[ChargeFlag], %PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY Charge.[PrincipalID], Charge.[ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by day')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_General_Weekly',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Detail.[BinLocationID], Detail.[ProductID],
+ 0 AS [PackageID], 0 AS [PackageTypeID], MAX(Detail.[MaxQty]) AS [Qty], MAX(Detail.[ChargeFlag]) AS [ChargeFlag], %PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ GROUP BY Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Detail.[BinLocationID], Detail.[ProductID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY Charge.[PrincipalID], Charge.[ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by week')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_Pallets',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT DISTINCT Pallet.[PrincipalID], Detail.[ChargeDate], Pallet.[BinLocationID], Pallet.[ProductID], Pallet.[ID] AS [PackageID], Pallet.[PackageTypeID],
+ 1 AS [Qty], 1 AS [ChargeFlag], %STP_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ INNER JOIN [WMS_Package] AS Pallet ON Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate]))) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ UNION ALL
+SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[BinLocationID], Detail.[ProductID], 0 AS [PackageID], 0 AS [PackageTypeID], Detail.[MaxQty] AS [Qty], Detail.[ChargeFlag], %ST_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ WHERE NOT EXISTS (SELECT Pallet.[ID] FROM [WMS_Package] AS Pallet WHERE Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate])))) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and day')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_Pallets_Weekly',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Pallet.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Pallet.[BinLocationID], Pallet.[ProductID],
+ Pallet.[ID] AS [PackageID], Pallet.[PackageTypeID], 1 AS [Qty], 1 AS [ChargeFlag], %STP_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ INNER JOIN [WMS_Package] AS Pallet ON Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate]))
+ GROUP BY Pallet.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Pallet.[BinLocationID], Pallet.[ProductID], Pallet.[ID], Pallet.[PackageTypeID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ UNION ALL
+SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Detail.[BinLocationID], Detail.[ProductID],
+ 0 AS [PackageID], 0 AS [PackageTypeID], MAX(Detail.[MaxQty]) AS [Qty], MAX(Detail.[ChargeFlag]) AS [ChargeFlag], %ST_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ WHERE NOT EXISTS (SELECT Pallet.[ID] FROM [WMS_Package] AS Pallet WHERE Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate])))
+ GROUP BY Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Detail.[BinLocationID], Detail.[ProductID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and week')
+GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
 -- Aged trial balances (clsDebtorTransaction.GetAgeings and GetAgeingsFull, clsCreditorTransaction.GetAgeings): each

@@ -197,4 +197,34 @@ Public Class ProductTests
         Assert.Equal(5, CInt(typLoaded.ProductDefaultValues.Single()._FieldEnum))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+    <Fact>
+    Public Sub ATollBreakupScalesTheFormulaAndChargesOnlyWhatTheCustomerDoesNotSupply()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductIDs(3) As Long
+        Dim lFormulaID As Long
+        With typConnection.dbcConnector
+            For iProduct As Integer = 0 To 3
+                Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [CustomerID]) VALUES (@Code, @Code, @CustomerID)",
+                                     New Hashtable From {{"@Code", {"JAM", "SUGAR", "FRUIT", "JAR"}(iProduct)}, {"@CustomerID", If(iProduct = 1 Or iProduct = 3, 0, 9)}}))
+                lProductIDs(iProduct) = .Identity
+                Assert.True(.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @Date, @Cost)",
+                                     New Hashtable From {{"@ProductID", lProductIDs(iProduct)}, {"@Date", New Date(2024, 1, 1)}, {"@Cost", {5D, 2D, 3D, 0.5D}(iProduct)}}))
+            Next
+            Assert.True(.ExecSQL("INSERT INTO [FML_Formula] ([Code], [BaseQty], [ProductID]) VALUES ('JAM', 100, @ProductID)", New Hashtable From {{"@ProductID", lProductIDs(0)}}))
+            lFormulaID = .Identity
+            For iLine As Integer = 1 To 3
+                Assert.True(.ExecSQL("INSERT INTO [FML_FormulaLine] ([FormulaID], [ProductID], [Quantity], [IsPackaging]) VALUES (@FormulaID, @ProductID, @Qty, @Packaging)",
+                                     New Hashtable From {{"@FormulaID", lFormulaID}, {"@ProductID", lProductIDs(iLine)}, {"@Qty", {0, 40, 60, 1}(iLine)}, {"@Packaging", If(iLine = 3, 1, 0)}}))
+            Next
+        End With
+
+        Dim dtvBreakup As DataView = clsProduct.GetProductTollBreakUp(lProductIDs(0), lFormulaID, New Date(2024, 6, 1), 50, typConnection)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        dtvBreakup.Sort = "FormulaLineID"
+        Assert.Equal({20D, 30D, 50D}, dtvBreakup.Cast(Of DataRowView).Select(Function(r) CDec(r("Quantity"))).ToArray())
+        Assert.Equal({0, 1, 0}, dtvBreakup.Cast(Of DataRowView).Select(Function(r) CInt(r("CustomerSupplied"))).ToArray())
+        Assert.Equal({40D, 0D, 25D}, dtvBreakup.Cast(Of DataRowView).Select(Function(r) CDec(r("LineCost"))).ToArray())
+    End Sub
+
 End Class

@@ -171,15 +171,12 @@ Public Class StandInConstructTests
     End Sub
 
     <Fact>
-    Public Sub TollBreakupNamesTheTableFunctionTheDatabaseLacks()
-        ' SELECT * FROM dbo.GetTollBreakup(...): db/schema.sql defines no such function yet; the error names it.
+    Public Sub ATableFunctionTheDatabaseLacksIsNamedInTheError()
+        ' SELECT * FROM dbo.F(...) where db/schema.sql defines no F: the error names it.
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lProductID As Long = SeedProduct(typConnection, "BLEND")
 
-        Dim dtvBreakUp As DataView = clsProduct.GetProductTollBreakUp(lProductID, 0, #3/1/2026#, 1, typConnection)
-
-        Assert.Equal(0, dtvBreakUp.Count)
-        Assert.Contains("Invalid object name 'dbo.GetTollBreakup'", typConnection.chlHandler.GetMessageHistory())
+        Assert.Null(typConnection.dbcConnector.GetDataSet("SELECT * FROM dbo.GetNoSuchBreakup(1, @Date)", New Hashtable From {{"@Date", #3/1/2026#}}))
+        Assert.Contains("Invalid object name 'dbo.GetNoSuchBreakup'", typConnection.dbcConnector.GetErrorException.Message)
     End Sub
 
 End Class

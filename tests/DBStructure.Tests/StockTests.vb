@@ -288,4 +288,64 @@ Public Class StockTests
         Assert.Equal("APPLE", lstRows(0)("ProductCode").ToString)
     End Sub
 
+    ''' <summary>A principal (its debtor's storage price, 0.5 a unit, keyed on a Debtor pricing table line, and a general price of 0.9)
+    ''' owning the seeded stock, under the pricing code sCode. Returns the principal's ID.</summary>
+    Private Shared Function SeedStoragePrice(typConnection As clsConnectionVars, lIDs() As Long, sCode As String) As Long
+        Dim lPrincipalID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D1', 'Fruit Co')"))
+            Dim colPrice As New Hashtable From {{"@DebtorID", .Identity}, {"@CodeID", TestDatabase.AddParam(typConnection, "PRICING_CODE", sCode, 0)},
+                {"@TableID", TestDatabase.AddParam(typConnection, "PRICING_TABLE", "DEBTOR", Pricing.enumPricingTableType.Debtor)}, {"@From", New Date(2024, 1, 1)}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([CustomerID]) VALUES (@DebtorID)", colPrice))
+            lPrincipalID = .Identity
+            Assert.True(.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [PrincipalID] = @PrincipalID", New Hashtable From {{"@PrincipalID", lPrincipalID}}))
+            For Each dRate As Decimal In {0.5D, 0.9D}
+                colPrice("@Rate") = dRate
+                colPrice("@KeyID") = If(dRate = 0.5D, colPrice("@DebtorID"), 0)
+                Assert.True(.ExecSQL("INSERT INTO [PricingHeader] ([PricingCodeID], [PricingTableID_1], [PricingTableTypeID_1]) VALUES (@CodeID, @KeyID, @TableID)", colPrice))
+                colPrice("@HeaderID") = .Identity
+                Assert.True(.ExecSQL("INSERT INTO [PricingEffectiveDate] ([PricingHeaderID], [EffectiveDate], [FixedValue]) VALUES (@HeaderID, @From, @Rate)", colPrice))
+            Next
+        End With
+        Return lPrincipalID
+    End Function
+
+    <Fact>
+    Public Sub WeeklyStorageChargeLinesTakeEachWeeksLargestStockAtTheDebtorsPrice()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        Dim lPrincipalID As Long = SeedStoragePrice(typConnection, lIDs, "ST")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_StockTransaction] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [Qty], [DocumentDate]) VALUES (@PrincipalID, @ProductID, @WarehouseID, @BinID, 4, @Date)",
+                                                       New Hashtable From {{"@PrincipalID", lPrincipalID}, {"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}, {"@Date", New Date(2024, 3, 9)}}))
+
+        Dim dvWeeks As DataView = clsStorageChargeDetail.GenerateStorageChargeDetail_General(lPrincipalID, lIDs(0), New Date(2024, 3, 1), New Date(2024, 3, 14), True, False, typConnection)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal({New Date(2024, 3, 1), New Date(2024, 3, 8)}, dvWeeks.Cast(Of DataRowView).Select(Function(r) CDate(r("ChargeDate")).Date).ToArray())
+        Assert.Equal({6D, 10D}, dvWeeks.Cast(Of DataRowView).Select(Function(r) CDec(r("ChargeQty"))).ToArray())
+        Assert.Equal(0.5D, CDec(dvWeeks(0)("ChargeRate")))
+        Assert.Equal("Fruit Co", dvWeeks(0)("DebtorName").ToString)
+        Assert.Equal(5D, clsStorageChargeDetail.Populate_WMS_StorageChargeDetail(dvWeeks, typConnection, 1).ChargeQty * clsStorageChargeDetail.Populate_WMS_StorageChargeDetail(dvWeeks, typConnection, 1).ChargeRate)
+    End Sub
+
+    <Fact>
+    Public Sub PalletStorageChargesEachPalletHeldThatDayAndTheStockOfBinsWithoutPallets()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenUngraded(typConnection)
+        Dim lPrincipalID As Long = SeedStoragePrice(typConnection, lIDs, "STP")
+        TestDatabase.AddParam(typConnection, "PRICING_CODE", "ST", 0)
+        With typConnection.dbcConnector
+            Dim colPallet As New Hashtable From {{"@PrincipalID", lPrincipalID}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}, {"@In", New Date(2024, 3, 2, 10, 0, 0)}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [PrincipalID], [WarehouseID], [BinLocationID], [ProductID], [DateEntered]) VALUES ('P1', @PrincipalID, @WarehouseID, @BinID, 0, @In)", colPallet))
+        End With
+
+        Dim dvDays As DataView = clsStorageChargeDetail.GenerateStorageChargeDetail_Pallets(lPrincipalID, lIDs(0), New Date(2024, 3, 1), New Date(2024, 3, 2), False, False, typConnection)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Dim lstRows = dvDays.Cast(Of DataRowView).OrderBy(Function(r) CDate(r("ChargeDate"))).ToList()
+        Assert.Equal({10D, 1D}, lstRows.Select(Function(r) CDec(r("ChargeQty"))).ToArray())
+        Assert.Equal({0D, 0.5D}, lstRows.Select(Function(r) CDec(r("ChargeRate"))).ToArray())
+        Assert.NotEqual(0L, CLng(lstRows(1)("PackageID")))
+    End Sub
+
 End Class
