@@ -5036,8 +5036,7 @@ CREATE TABLE [MFG_JobCompleteLine] (
     [UserID] INT NOT NULL DEFAULT 0,
     [EmployeeID] INT NOT NULL DEFAULT 0,
     [EnteredDate] DATETIME NULL,
-    [JobID] INT NOT NULL DEFAULT 0,
-    [ProductID] INT NOT NULL DEFAULT 0
+    [JobID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [MFG_JobPartsUsed] (
@@ -8624,6 +8623,356 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
  WHERE [StockOrderBatchDetail].[StockOrderID] = %StockOrderID%
  GROUP BY [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch], [StockOrderBatchDetail].[UseByDate],
  [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID], [GradeParam].[Code], [WMS_BinLocation].[Code]', 'MIN([StockOrderBatchDetail].[ID])', 'Stock order batch details to print')
+GO
+-- Stock forecast: a product's stock in a warehouse as its open documents will move it, one row a document
+-- line in date order (LineType 1 the stock now, 2 the documents, 3 the closing stock at the horizon).
+-- DocumentType 7 is the stock now (stock on hand, less stock in the reporting grades when a list is given),
+-- 1 a sales order line not yet despatched (9 when its status is the sales forecast one, NumField1 9), 2 a
+-- purchase order line not yet received (10 when its status is the forecast one, NumField1 5), 4 a
+-- manufacturing job's quantity still to complete and 3 its components still to pick, 6 a batch card's
+-- quantity still to complete and 5 its components still to use (12 and 11 for forecast batch cards, status
+-- NumField1 4 or 7), 8 the closing stock. Sales and purchases count up to @UpToDate, jobs and batch cards
+-- up to @UpToDateMFG; forecast documents only with @IncludeForecast 1. StockIn is positive, StockOut
+-- negative; NetStockAmt runs over the rows in the caller's order, NetTotalQty adds the work in progress,
+-- WorstCaseStock (with @ShowWorstCase 1) counts nothing coming in after the stock now. A product with no
+-- document in the horizon gives rows only with @ShowNonZero 1 and stock not zero; with @BelowMinOnly 1,
+-- only a product whose running stock falls below its minimum gives rows. Jobs carry their run reference
+-- with @ByRunReference 1.
+CREATE FUNCTION dbo.GetProductForecast (@ProductID INT, @WarehouseID INT, @UpToDate DATETIME, @UpToDateMFG DATETIME, @LanguageID INT,
+    @BelowMinOnly INT, @ShowWorstCase INT, @IncludeForecast INT, @ShowNonZero INT, @ReportingGrades NVARCHAR(4000), @ByRunReference INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH Documents ([ID], [DocumentID], [DocumentType], [LineType], [OrderNo], [OrderDate], [ETADate], [CustomerID], [CustomerCode], [CustomerDesc],
+                    [Reference], [StatusID], [StockIn], [StockOut], [IsPurchOrder], [RunReference], [WorkCentreDesc], [TopScheduledStartDate], [TopScheduledFinishDate]) AS (
+        SELECT SOL.[ID], SO.[ID], CASE WHEN P_Status.[NumField1] = 9 THEN 9 ELSE 1 END, 2, SO.[OrderNo], SO.[OrderDate], SO.[DeliveryDate],
+               SO.[CustomerID], Debtor.[DebtorNo], Debtor.[DebtorName], SO.[Reference], SO.[OperationalStatusID],
+               0, 0 - (SOL.[SOHQtyOrdered] - SOL.[SOHQtyShipped]), 0, '', '', NULL, NULL
+        FROM [SalesOrderLine] AS SOL
+        INNER JOIN [SalesOrder] AS SO ON SO.[ID] = SOL.[SalesOrderID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = SO.[OperationalStatusID]
+        LEFT JOIN [Debtor] ON Debtor.[ID] = SO.[CustomerID]
+        WHERE SOL.[ProductID] = @ProductID AND SOL.[WarehouseID] = @WarehouseID AND SO.[DespatchDate] IS NULL
+          AND ISNULL(P_Status.[NumField1], 0) <> 8 AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 9)
+          AND SOL.[SOHQtyOrdered] > SOL.[SOHQtyShipped] AND SO.[DeliveryDate] <= @UpToDate
+        UNION ALL
+        SELECT POL.[ID], PO.[ID], CASE WHEN P_Status.[NumField1] = 5 THEN 10 ELSE 2 END, 2, PO.[OrderNo], PO.[OrderDate], ISNULL(POL.[ETADate], POL.[OriginalDate]),
+               PO.[SupplierID], Creditor.[Code], Creditor.[Name], PO.[Reference], PO.[StatusID],
+               POL.[SOHQtyOrdered] - POL.[SOHQtyReceived], 0, 1, '', '', NULL, NULL
+        FROM [PurchaseOrderLine] AS POL
+        INNER JOIN [PurchaseOrder] AS PO ON PO.[ID] = POL.[PurchaseOrderID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = PO.[StatusID]
+        LEFT JOIN [Creditor] ON Creditor.[ID] = PO.[SupplierID]
+        WHERE POL.[ProductID] = @ProductID AND PO.[WarehouseID] = @WarehouseID
+          AND (P_Status.[NumField1] IN (1, 4, 6) OR (@IncludeForecast = 1 AND P_Status.[NumField1] = 5))
+          AND POL.[SOHQtyOrdered] > POL.[SOHQtyReceived] AND ISNULL(POL.[ETADate], POL.[OriginalDate]) <= @UpToDate
+        UNION ALL
+        SELECT Job.[ID], Job.[ID], 4, 2, Job.[JobNumber], Job.[JobDate], ISNULL(Job.[ScheduledFinishDate], Job.[DateRequired]),
+               0, '', '', Job.[Notes], Job.[StatusID], Job.[Quantity] - Job.[CompletedQuantity], 0, 0,
+               CASE WHEN @ByRunReference = 1 THEN ISNULL(Job.[RunReference], '') ELSE '' END, ISNULL(WorkCentre.[Description], ''),
+               TopJob.[ScheduledStartDate], TopJob.[ScheduledFinishDate]
+        FROM [MFG_Job] AS Job
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Job.[StatusID]
+        LEFT JOIN [MFG_WorkCentre] AS WorkCentre ON WorkCentre.[ID] = Job.[WorkCentreID]
+        LEFT JOIN [MFG_Job] AS TopJob ON TopJob.[ID] = Job.[TopMostJobID]
+        WHERE Job.[ProductID] = @ProductID AND ISNULL(NULLIF(Job.[FGWarehouseID], 0), Job.[WarehouseID]) = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 6) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 7)
+          AND Job.[Quantity] > Job.[CompletedQuantity] AND ISNULL(Job.[ScheduledFinishDate], Job.[DateRequired]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Part.[ID], Job.[ID], 3, 2, Job.[JobNumber], Job.[JobDate], ISNULL(Job.[ScheduledStartDate], Job.[DateRequired]),
+               0, '', '', Job.[Notes], Job.[StatusID], 0,
+               0 - (Part.[SOHQuantity] - ISNULL((SELECT SUM(Used.[PickedQty]) FROM [MFG_JobPartsUsed] AS Used WHERE Used.[JobID] = Job.[ID] AND Used.[ProductID] = Part.[ProductID]), 0)), 0,
+               CASE WHEN @ByRunReference = 1 THEN ISNULL(Job.[RunReference], '') ELSE '' END, ISNULL(WorkCentre.[Description], ''),
+               TopJob.[ScheduledStartDate], TopJob.[ScheduledFinishDate]
+        FROM [MFG_JobProcess] AS Part
+        INNER JOIN [MFG_Job] AS Job ON Job.[ID] = Part.[JobID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Job.[StatusID]
+        LEFT JOIN [MFG_WorkCentre] AS WorkCentre ON WorkCentre.[ID] = Job.[WorkCentreID]
+        LEFT JOIN [MFG_Job] AS TopJob ON TopJob.[ID] = Job.[TopMostJobID]
+        WHERE Part.[ProductID] = @ProductID AND Part.[TopLevel] = 0 AND Job.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 6) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 7)
+          AND Part.[SOHQuantity] > ISNULL((SELECT SUM(Used.[PickedQty]) FROM [MFG_JobPartsUsed] AS Used WHERE Used.[JobID] = Job.[ID] AND Used.[ProductID] = Part.[ProductID]), 0)
+          AND ISNULL(Job.[ScheduledStartDate], Job.[DateRequired]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Card.[ID], Card.[ID], CASE WHEN P_Status.[NumField1] IN (4, 7) THEN 12 ELSE 6 END, 2, Card.[BatchNumber], Card.[EnteredDate], ISNULL(Card.[ScheduledEndDate], Card.[ScheduledDate]),
+               0, '', '', '', Card.[StatusID], dbo.ConvertToProductUOM(Card.[ProductID], Card.[UOMID], Card.[Quantity] - ISNULL(Card.[QtyCompleted], 0)), 0, 0, '', '', NULL, NULL
+        FROM [FML_BatchCard] AS Card
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Card.[StatusID]
+        WHERE Card.[ProductID] = @ProductID AND Card.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 2, 5) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) NOT IN (4, 7))
+          AND Card.[Quantity] > ISNULL(Card.[QtyCompleted], 0) AND ISNULL(Card.[ScheduledEndDate], Card.[ScheduledDate]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Line.[ID], Card.[ID], CASE WHEN P_Status.[NumField1] IN (4, 7) THEN 11 ELSE 5 END, 2, Card.[BatchNumber], Card.[EnteredDate], Card.[ScheduledDate],
+               0, '', '', '', Card.[StatusID], 0, 0 - (ISNULL(Line.[SOHStdQuantity], 0) - Line.[SOHStdQtyCompleted]), 0, '', '', NULL, NULL
+        FROM [FML_BatchCardLine] AS Line
+        INNER JOIN [FML_BatchCard] AS Card ON Card.[ID] = Line.[BatchCardID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Card.[StatusID]
+        WHERE Line.[ProductID] = @ProductID AND Card.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 2, 5) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) NOT IN (4, 7))
+          AND ISNULL(Line.[SOHStdQuantity], 0) > Line.[SOHStdQtyCompleted] AND Card.[ScheduledDate] <= @UpToDateMFG
+    ),
+    Stock ([ProductID], [SOHQty], [WIPQty], [MinStockLevel], [MaxStockLevel], [MinOrderQty], [OrderMultiple], [LeadTime]) AS (
+        SELECT PW.[ProductID],
+               PW.[SOHQty] - CASE WHEN ISNULL(@ReportingGrades, '') = '' THEN 0
+                                  ELSE ISNULL((SELECT SUM(BB.[SOHQty]) FROM [WMS_ProdWHBatchBin] AS BB
+                                               WHERE BB.[ProductID] = PW.[ProductID] AND BB.[WarehouseID] = PW.[WarehouseID]
+                                                 AND ',' + @ReportingGrades + ',' LIKE '%,' + CAST(BB.[GradeID] AS NVARCHAR(20)) + ',%'), 0) END,
+               PW.[WIPQty], PW.[MinStockLevel], PW.[MaxStockLevel], PW.[MinOrderQty], PW.[OrderMultiple], PW.[LeadTime]
+        FROM [WMS_ProdWH] AS PW
+        WHERE PW.[ProductID] = @ProductID AND PW.[WarehouseID] = @WarehouseID
+          AND (EXISTS (SELECT [ID] FROM Documents) OR (@ShowNonZero = 1 AND PW.[SOHQty] <> 0))
+    ),
+    Lines AS (
+        SELECT 0 AS [ID], 0 AS [DocumentID], 7 AS [DocumentType], 1 AS [LineType], '' AS [OrderNo], NULL AS [OrderDate], NULL AS [ETADate],
+               0 AS [CustomerID], '' AS [CustomerCode], '' AS [CustomerDesc], '' AS [Reference], 0 AS [StatusID],
+               Stock.[SOHQty] AS [StockIn], 0 AS [StockOut], 0 AS [IsPurchOrder], '' AS [RunReference], '' AS [WorkCentreDesc],
+               NULL AS [TopScheduledStartDate], NULL AS [TopScheduledFinishDate]
+        FROM Stock
+        UNION ALL
+        SELECT Documents.* FROM Documents CROSS JOIN Stock
+        UNION ALL
+        SELECT 0, 0, 8, 3, '', NULL, @UpToDate, 0, '', '', '', 0, 0, 0, 0, '', '', NULL, NULL FROM Stock
+    ),
+    Running AS (
+        SELECT Lines.*, Stock.[ProductID], Stock.[WIPQty] AS [NetWIPQty], Stock.[MinStockLevel], Stock.[MaxStockLevel], Stock.[MinOrderQty],
+               Stock.[OrderMultiple], Stock.[LeadTime],
+               SUM(Lines.[StockIn] + Lines.[StockOut]) OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
+                   Lines.[OrderDate], Lines.[OrderNo], Lines.[ID] ROWS UNBOUNDED PRECEDING) AS [NetStockAmt],
+               SUM(CASE WHEN @ShowWorstCase = 1 AND Lines.[LineType] = 2 THEN Lines.[StockOut] ELSE Lines.[StockIn] + Lines.[StockOut] END)
+                   OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
+                   Lines.[OrderDate], Lines.[OrderNo], Lines.[ID] ROWS UNBOUNDED PRECEDING) AS [WorstCaseStock]
+        FROM Lines CROSS JOIN Stock
+    )
+    SELECT Running.[ID], Running.[DocumentID], Running.[DocumentType], Running.[LineType], Running.[OrderNo], Running.[OrderDate], Running.[ETADate],
+           Running.[CustomerID], Running.[CustomerCode], Running.[CustomerDesc], Running.[Reference],
+           ISNULL(Param_ML.[Description], ISNULL(P_Status.[Description], '')) AS [StatusDesc],
+           Running.[StockIn], Running.[StockOut], 0 AS [WIPQty], Running.[NetWIPQty], Running.[NetStockAmt],
+           Running.[NetStockAmt] + Running.[NetWIPQty] AS [NetTotalQty], Running.[WorstCaseStock], Running.[ProductID],
+           Running.[MinStockLevel], Running.[MaxStockLevel], Running.[MinOrderQty], Running.[OrderMultiple], Running.[LeadTime],
+           Running.[IsPurchOrder], Running.[RunReference], '' AS [ChassisNumber], Running.[WorkCentreDesc],
+           Running.[TopScheduledStartDate], Running.[TopScheduledFinishDate]
+    FROM Running
+    LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Running.[StatusID]
+    LEFT JOIN [Param_ML] ON Param_ML.[ParamID] = P_Status.[ID] AND Param_ML.[LanguageID] = @LanguageID
+    WHERE @BelowMinOnly = 0 OR EXISTS (SELECT [ID] FROM Running AS Low WHERE Low.[NetStockAmt] < Low.[MinStockLevel])
+GO
+-- Toll manufacturing: the break-up of a finished product's formula for a quantity made for the customer who
+-- owns the product, one row a component line: its quantity for the runs (a mix line scaled from the
+-- formula's base quantity, the quantity converted into the formula's unit; a packaging or pre-pack line
+-- per finished product), whether the customer supplies it (the component is the customer's own product),
+-- its cost on the date, and the line's cost to the maker (0 for what the customer supplies).
+CREATE FUNCTION dbo.GetTollBreakup (@FinishedProductID INT, @EffectiveDate DATETIME, @FormulaID INT, @ProductQty DECIMAL(18,6),
+    @CustomerID INT, @FormulaQty DECIMAL(18,6), @NoOfRuns INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Breakup.*, CASE WHEN Breakup.[CustomerSupplied] = 1 THEN 0 ELSE Breakup.[Quantity] * Breakup.[UnitCost] END AS [LineCost]
+    FROM (
+        SELECT Line.[ID] AS [FormulaLineID], Line.[ProductID], [Product].[Code] AS [ProductCode], [Product].[LongDescription] AS [ProductDesc],
+               Line.[MixName], Line.[IsPackaging], Line.[UOMID],
+               @NoOfRuns * CASE WHEN Line.[IsPackaging] = 1 OR Line.[IsPrePack] = 1 THEN Line.[Quantity] * @ProductQty
+                                ELSE Line.[Quantity] * ISNULL(@FormulaQty / NULLIF(dbo.ConvertToProductUOM(@FinishedProductID, Formula.[UOMID], 1), 0) / NULLIF(Formula.[BaseQty], 0), 0) END AS [Quantity],
+               CASE WHEN @CustomerID > 0 AND [Product].[CustomerID] = @CustomerID THEN 1 ELSE 0 END AS [CustomerSupplied],
+               dbo.GetProductCost(Line.[ProductID], @EffectiveDate) AS [UnitCost]
+        FROM [FML_FormulaLine] AS Line
+        INNER JOIN [FML_Formula] AS Formula ON Formula.[ID] = Line.[FormulaID]
+        INNER JOIN [Product] ON [Product].[ID] = Line.[ProductID]
+        WHERE Line.[FormulaID] = @FormulaID AND Line.[MixHeading] = 0
+          AND (Line.[ParentProductID] = 0 OR Line.[ParentProductID] = @FinishedProductID)
+    ) AS Breakup
+)
+GO
+-- Storage charges priced: each day (or week from the start date, its largest quantity) the stock of each product in
+-- each bin (dbo.GetStorageChargeDetail, or its _ReceiptDate form for the principal's free days), charged per unit at
+-- the storage pricing code's rate (ST) on that day: the newest price of the code in force that day whose Debtor
+-- key line (a PRICING_TABLE row with NumField1 31) holds the principal's debtor, else one with no debtor, at the
+-- quantity break holding the quantity, else its fixed value. The pallet forms charge each pallet (package held for
+-- storage, entered and not yet despatched, in a bin holding the principal's stock) that day at the pallet code's rate
+-- (STP), and the stock of bins holding no pallet at the ST rate.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_General',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[BinLocationID], Detail.[ProductID], 0 AS [PackageID], 0 AS [PackageTypeID], Detail.[MaxQty] AS [Qty], Detail.[ChargeFlag], %PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY Charge.[PrincipalID], Charge.[ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by day')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_General_Weekly',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Detail.[BinLocationID], Detail.[ProductID],
+ 0 AS [PackageID], 0 AS [PackageTypeID], MAX(Detail.[MaxQty]) AS [Qty], MAX(Detail.[ChargeFlag]) AS [ChargeFlag], %PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ GROUP BY Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Detail.[BinLocationID], Detail.[ProductID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY Charge.[PrincipalID], Charge.[ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by week')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_Pallets',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT DISTINCT Pallet.[PrincipalID], Detail.[ChargeDate], Pallet.[BinLocationID], Pallet.[ProductID], Pallet.[ID] AS [PackageID], Pallet.[PackageTypeID],
+ 1 AS [Qty], 1 AS [ChargeFlag], %STP_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ INNER JOIN [WMS_Package] AS Pallet ON Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate]))) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ UNION ALL
+SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[BinLocationID], Detail.[ProductID], 0 AS [PackageID], 0 AS [PackageTypeID], Detail.[MaxQty] AS [Qty], Detail.[ChargeFlag], %ST_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ WHERE NOT EXISTS (SELECT Pallet.[ID] FROM [WMS_Package] AS Pallet WHERE Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate])))) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and day')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_Pallets_Weekly',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Pallet.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Pallet.[BinLocationID], Pallet.[ProductID],
+ Pallet.[ID] AS [PackageID], Pallet.[PackageTypeID], 1 AS [Qty], 1 AS [ChargeFlag], %STP_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ INNER JOIN [WMS_Package] AS Pallet ON Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate]))
+ GROUP BY Pallet.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Pallet.[BinLocationID], Pallet.[ProductID], Pallet.[ID], Pallet.[PackageTypeID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ UNION ALL
+SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Detail.[BinLocationID], Detail.[ProductID],
+ 0 AS [PackageID], 0 AS [PackageTypeID], MAX(Detail.[MaxQty]) AS [Qty], MAX(Detail.[ChargeFlag]) AS [ChargeFlag], %ST_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ WHERE NOT EXISTS (SELECT Pallet.[ID] FROM [WMS_Package] AS Pallet WHERE Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate])))
+ GROUP BY Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Detail.[BinLocationID], Detail.[ProductID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and week')
 GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
