@@ -3924,7 +3924,8 @@ CREATE TABLE [FMS_CashReceiptsHeader] (
     [ChangeGiven] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [AfterpayOrderNo] NVARCHAR(255) NULL,
     [WarehouseID] INT NOT NULL DEFAULT 0,
-    [BankDepositID] INT NOT NULL DEFAULT 0
+    [BankDepositID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
 CREATE TABLE [FMS_CashReceiptsLines] (
@@ -9231,6 +9232,152 @@ CREATE VIEW [_ivSales] AS
 SELECT [SalesOrder].*, [Debtor].[DebtorNo], [Debtor].[DebtorName]
 FROM [SalesOrder]
 LEFT JOIN [Debtor] ON [Debtor].[ID] = [SalesOrder].[CustomerID]
+GO
+-- dbo.CreatePOSBankDeposits (clsBankReconciliation.CreateDeposits): the POS takings not yet banked, gathered into bank
+-- deposits, one a bank account, day, payment type and store: a store's receipts (WarehouseID set; FolioNo '' as the
+-- reconciliation lists them) not reconciled and in no deposit; then the store's prompt payments of the same account,
+-- day and type (paid out of the takings) join that deposit. Each new deposit takes the BANK_DEPOSIT auto number after
+-- the highest one given (prefix, digits, suffix and first number as clsBankDeposit.InsertFMS_BankDeposit numbers them).
+CREATE PROCEDURE [dbo].[CreatePOSBankDeposits]
+AS
+BEGIN
+    DECLARE @Prefix NVARCHAR(50)
+    DECLARE @Suffix NVARCHAR(50)
+    DECLARE @Length INT
+    DECLARE @StartNo INT
+    DECLARE @LastNo BIGINT
+    DECLARE @LastID INT
+    SET @Prefix = ''
+    SET @Suffix = ''
+    SET @Length = 6
+    SET @StartNo = 1
+    SELECT @Prefix = ISNULL([TextField3], ''), @Suffix = ISNULL([TextField4], ''), @Length = [NumField1], @StartNo = [NumField2]
+    FROM [Param] WHERE [Param] = 'AUTO_NUMBER' AND [Code] = 'BANK_DEPOSIT'
+    SET @LastNo = ISNULL((SELECT MAX(CAST(SUBSTRING([DepositNo], LEN(@Prefix) + 1, @Length) AS BIGINT)) FROM [FMS_BankDeposit]
+                          WHERE SUBSTRING([DepositNo], 1, LEN(@Prefix)) = @Prefix AND LEN([DepositNo]) = LEN(@Prefix) + @Length + LEN(@Suffix)), @StartNo - 1)
+    SET @LastID = ISNULL((SELECT MAX([ID]) FROM [FMS_BankDeposit]), 0)
+    INSERT INTO [FMS_BankDeposit] ([BankAccountID], [WhenCreated], [UserID], [ReceiptDate], [PaymentTypeID], [WarehouseID], [IsReconciled])
+    SELECT [BankAccountID], GETDATE(), 0, CONVERT(DATE, [ReceiptDate]), [PaymentMethodID], [WarehouseID], 0
+    FROM [FMS_CashReceiptsHeader]
+    WHERE [BankDepositID] = 0 AND [WarehouseID] <> 0 AND [ReconciliatedFlag] = 0 AND [FolioNo] = ''
+    GROUP BY [BankAccountID], CONVERT(DATE, [ReceiptDate]), [PaymentMethodID], [WarehouseID]
+    UPDATE [FMS_BankDeposit]
+    SET [DepositNo] = @Prefix + RIGHT('00000000000000000000' + CAST(@LastNo + (SELECT COUNT(*) FROM [FMS_BankDeposit] AS [Earlier]
+                                                                               WHERE [Earlier].[ID] > @LastID AND [Earlier].[ID] <= [FMS_BankDeposit].[ID]) AS VARCHAR(20)), @Length) + @Suffix
+    WHERE [ID] > @LastID
+    UPDATE [FMS_CashReceiptsHeader]
+    SET [BankDepositID] = (SELECT MAX([Deposit].[ID]) FROM [FMS_BankDeposit] AS [Deposit]
+                           WHERE [Deposit].[ID] > @LastID AND [Deposit].[BankAccountID] = [FMS_CashReceiptsHeader].[BankAccountID]
+                           AND CONVERT(DATE, [Deposit].[ReceiptDate]) = CONVERT(DATE, [FMS_CashReceiptsHeader].[ReceiptDate])
+                           AND [Deposit].[PaymentTypeID] = [FMS_CashReceiptsHeader].[PaymentMethodID] AND [Deposit].[WarehouseID] = [FMS_CashReceiptsHeader].[WarehouseID])
+    WHERE [BankDepositID] = 0 AND [WarehouseID] <> 0 AND [ReconciliatedFlag] = 0 AND [FolioNo] = ''
+    UPDATE [FMS_PromptPayment]
+    SET [DepositID] = ISNULL((SELECT MAX([Deposit].[ID]) FROM [FMS_BankDeposit] AS [Deposit]
+                              WHERE [Deposit].[ID] > @LastID AND [Deposit].[BankAccountID] = [FMS_PromptPayment].[BankAccountID]
+                              AND CONVERT(DATE, [Deposit].[ReceiptDate]) = CONVERT(DATE, [FMS_PromptPayment].[PaymentDate])
+                              AND [Deposit].[PaymentTypeID] = [FMS_PromptPayment].[PaymentMethodID] AND [Deposit].[WarehouseID] = [FMS_PromptPayment].[WarehouseID]), 0)
+    WHERE [DepositID] = 0 AND [WarehouseID] <> 0 AND [ReconciliatedFlag] = 0
+END
+GO
+-- dbo.GetCashInvoiceSubLines (clsCashReceiptSubLine.GetInvoiceSubLines): what a receipt can pay on each document of the
+-- invoices chosen (@Invoices: their IDs as 8-digit blocks, up to 1000): one row a document that the invoice's lines bill
+-- (a line's NumField7 the kind of document, eWMS_DocumentType, and NumField1 its ID; TextField1 its number, DateField1
+-- its date), with what receipt @FolioID already holds on it, its payment note, and what is outstanding: the lines' amount
+-- less what the other receipts dated up to @CutOffDate paid and allowed on it. Its codes have no translations
+-- (@LanguageID).
+CREATE FUNCTION [dbo].[GetCashInvoiceSubLines] (@CutOffDate DATETIME, @Invoices NVARCHAR(MAX), @FolioID INT, @LanguageID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT ISNULL([Sub].[ID], 0) AS [ID], @FolioID AS [CashReceiptsHeaderID], [Doc].[DocumentRefID], [Doc].[DocumentType],
+           ISNULL([Sub].[Amount], 0) AS [Amount], ISNULL([Sub].[DiscountAmount], 0) AS [DiscountAmount], [Doc].[InvoiceID],
+           ISNULL([Sub].[Notes], ISNULL([Note].[Notes], '')) AS [Notes], ISNULL([Note].[Notes], '') AS [OrigNotes],
+           ISNULL([Inv].[InvoiceNo], '') AS [InvoiceNo], [Inv].[DateField1] AS [InvoiceDate],
+           CASE [Doc].[DocumentType] WHEN 1 THEN 'ORDER' WHEN 2 THEN 'RECEIPT' WHEN 3 THEN 'CHARGE' WHEN 4 THEN 'CREDIT' ELSE '' END AS [DocTypeCode],
+           ISNULL([Doc].[DocReference], '') AS [DocReference], [Doc].[DocumentDate], [Doc].[Amount] AS [DocumentAmount],
+           [Doc].[Amount] - ISNULL((SELECT SUM([Paid].[Amount] + [Paid].[DiscountAmount]) FROM [FMS_CashReceiptSubLine] AS [Paid]
+                                    INNER JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Paid].[CashReceiptsHeaderID]
+                                    WHERE [Paid].[InvoiceID] = [Doc].[InvoiceID] AND [Paid].[DocumentType] = [Doc].[DocumentType]
+                                    AND [Paid].[DocumentRefID] = [Doc].[DocumentRefID] AND [Paid].[CashReceiptsHeaderID] <> @FolioID
+                                    AND [Receipt].[ReceiptDate] <= @CutOffDate), 0) AS [Outstanding]
+    FROM (SELECT [Line].[InvoiceHeaderID] AS [InvoiceID], CAST([Line].[NumField7] AS INT) AS [DocumentType], CAST([Line].[NumField1] AS INT) AS [DocumentRefID],
+                 MAX([Line].[TextField1]) AS [DocReference], MIN([Line].[DateField1]) AS [DocumentDate], SUM([Line].[Amount]) AS [Amount]
+          FROM [FMS_InvoiceLines] AS [Line]
+          INNER JOIN (SELECT CAST(SUBSTRING(@Invoices, ([D1].[N] + 10 * [D2].[N] + 100 * [D3].[N]) * 8 + 1, 8) AS INT) AS [InvoiceID]
+                      FROM (SELECT 0 AS [N] UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5 UNION ALL SELECT 6 UNION ALL SELECT 7 UNION ALL SELECT 8 UNION ALL SELECT 9) AS [D1]
+                      CROSS JOIN (SELECT 0 AS [N] UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5 UNION ALL SELECT 6 UNION ALL SELECT 7 UNION ALL SELECT 8 UNION ALL SELECT 9) AS [D2]
+                      CROSS JOIN (SELECT 0 AS [N] UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5 UNION ALL SELECT 6 UNION ALL SELECT 7 UNION ALL SELECT 8 UNION ALL SELECT 9) AS [D3]
+                      WHERE ([D1].[N] + 10 * [D2].[N] + 100 * [D3].[N]) * 8 < LEN(@Invoices)) AS [Chosen] ON [Chosen].[InvoiceID] = [Line].[InvoiceHeaderID]
+          GROUP BY [Line].[InvoiceHeaderID], CAST([Line].[NumField7] AS INT), CAST([Line].[NumField1] AS INT)) AS [Doc]
+    INNER JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Doc].[InvoiceID]
+    LEFT JOIN [FMS_CashReceiptSubLine] AS [Sub] ON [Sub].[CashReceiptsHeaderID] = @FolioID AND [Sub].[InvoiceID] = [Doc].[InvoiceID]
+                                               AND [Sub].[DocumentType] = [Doc].[DocumentType] AND [Sub].[DocumentRefID] = [Doc].[DocumentRefID]
+    LEFT JOIN [FMS_DebtorPaymentNote] AS [Note] ON [Note].[DocumentType] = [Doc].[DocumentType] AND [Note].[DocumentRefID] = [Doc].[DocumentRefID]
+)
+GO
+-- The stored statements of receipts, payments and the debtor statement (clsCashReceiptSubLine.PopulateCashReceiptSubLines,
+-- clsCashReceiptsLines.GetCashReceiptLinesDetails, clsCreditorPaymentsLines.GetCreditorPaymentsLinesDetails,
+-- clsDebtorAccountPrint): a document's kind is its DOCUMENT_REF_TYPE row's NumField1 (eDocumentReferenceType).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdCashReceiptAllocation',
+ 'SELECT [Sub].[ID], [Sub].[CashReceiptsHeaderID], [Sub].[DocumentRefID], [Sub].[DocumentType], [Sub].[Amount], [Sub].[DiscountAmount], [Sub].[InvoiceID], ISNULL([Sub].[Notes], '''') AS [Notes], ISNULL([Inv].[InvoiceNo], '''') AS [InvoiceNo], [Inv].[DateField1] AS [InvoiceDate], CASE [Sub].[DocumentType] WHEN 1 THEN ''ORDER'' WHEN 2 THEN ''RECEIPT'' WHEN 3 THEN ''CHARGE'' WHEN 4 THEN ''CREDIT'' ELSE '''' END AS [DocTypeCode], ISNULL([Doc].[DocReference], '''') AS [DocReference], [Doc].[DocumentDate] FROM [FMS_CashReceiptSubLine] AS [Sub] LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Sub].[InvoiceID] LEFT JOIN (SELECT [Line].[InvoiceHeaderID], CAST([Line].[NumField7] AS INT) AS [DocumentType], CAST([Line].[NumField1] AS INT) AS [DocumentRefID], MAX([Line].[TextField1]) AS [DocReference], MIN([Line].[DateField1]) AS [DocumentDate] FROM [FMS_InvoiceLines] AS [Line] WHERE [Line].[InvoiceHeaderID] IN (SELECT [InvoiceID] FROM [FMS_CashReceiptSubLine] WHERE [CashReceiptsHeaderID] = %CashReceiptID%) GROUP BY [Line].[InvoiceHeaderID], CAST([Line].[NumField7] AS INT), CAST([Line].[NumField1] AS INT)) AS [Doc] ON [Doc].[InvoiceHeaderID] = [Sub].[InvoiceID] AND [Doc].[DocumentType] = [Sub].[DocumentType] AND [Doc].[DocumentRefID] = [Sub].[DocumentRefID] WHERE [Sub].[CashReceiptsHeaderID] = %CashReceiptID% AND (%InvoiceID% = 0 OR [Sub].[InvoiceID] = %InvoiceID%)',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A receipt''s allocations to the documents its invoices bill: %CashReceiptID% the receipt, %InvoiceID% one invoice (0 every one).', 'Receipt allocations'),
+('grdCashReceiptLines',
+ 'SELECT * FROM (SELECT [Line].[ID], [Line].[CashReceiptsHeaderID], [Line].[DocRefTypeID], [Line].[DocRefID], [Line].[AmountPaid], [Line].[DiscountAllowed], [Line].[WithholdingTaxAmount], [Line].[Adjustments], ISNULL([Debtor].[DebtorNo], '''') AS [Debtor], ISNULL([DocType_ML].[Description], ISNULL([DocType].[Description], '''')) AS [DocType], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceNo] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptNo] END, '''') AS [DocumentNo], CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[TextField13] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Description] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[PaymentReference] END AS [Reference], CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[DateField1] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalDate] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[TranDate] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptDate] END AS [DocumentDate], ISNULL([Inv].[ConsolidateInv], 0) AS [ConsolidateInv], CASE WHEN [InvRecType].[ID] IS NULL THEN 0 ELSE 1 END AS [ServiceInv], CASE WHEN [Inv].[ID] IS NOT NULL AND [Inv].[ExchangeRate] <> 0 THEN [Inv].[ExchangeRate] WHEN [Journal].[ID] IS NOT NULL AND [Journal].[ExchangeRate] <> 0 THEN [Journal].[ExchangeRate] WHEN [Receipt].[ID] IS NOT NULL AND [Receipt].[ExchangeRate] <> 0 THEN [Receipt].[ExchangeRate] ELSE 1 END AS [ExchangeRate] FROM [FMS_CashReceiptsLines] AS [Line] LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Line].[DocRefTypeID] LEFT JOIN [Param_ML] AS [DocType_ML] ON [DocType_ML].[ParamID] = [DocType].[ID] AND [DocType_ML].[LanguageID] = %LangID% LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] IN (1, 4) LEFT JOIN [Param] AS [InvRecType] ON [InvRecType].[ID] = [Inv].[Type_InvCred] AND [InvRecType].[NumField1] = 4 LEFT JOIN [FMS_DebtorJournal] AS [Journal] ON [Journal].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] = 12 LEFT JOIN [FMS_DebtorInitialLoad] AS [Initial] ON [Initial].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] = 13 LEFT JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] IN (5, 6, 20) LEFT JOIN [FMS_CashReceiptsHeader] AS [Header] ON [Header].[ID] = [Line].[CashReceiptsHeaderID] LEFT JOIN [Debtor] ON [Debtor].[ID] = COALESCE([Inv].[CustID], [Journal].[DebtorID], [Initial].[DebtorID], [Receipt].[CustomerID], [Header].[CustomerID])) AS [CashReceiptLines] %WHERE_Condition%',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A receipt''s lines with the debtor and document each pays: %WHERE_Condition% the receipt, %LangID% the language.', 'Receipt lines'),
+('grdCreditorPaymentLines',
+ 'SELECT * FROM (SELECT [Line].[ID], [Line].[CreditorPaymentsHeaderID], [Line].[DocRefTypeID], [Line].[DocRefID], [Line].[AmountPaid], [Line].[WithholdingTaxAmount], [Line].[Adjustments], ISNULL([Line].[PaymentReference], '''') AS [PaymentReference], [First].[OriginalAmount], [First].[OriginalDate], [First].[DueDate], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceRef] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] END, '''') AS [Reference], CASE WHEN [Inv].[ID] IS NOT NULL AND [Inv].[ExchangeRate] <> 0 THEN [Inv].[ExchangeRate] WHEN [Journal].[ID] IS NOT NULL AND [Journal].[ExchangeRate] <> 0 THEN [Journal].[ExchangeRate] ELSE 1 END AS [ExchangeRate] FROM [FMS_CreditorPaymentsLines] AS [Line] LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Line].[DocRefTypeID] LEFT JOIN [FMS_CreditorInvoice] AS [Inv] ON [Inv].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] IN (8, 10) LEFT JOIN [FMS_CreditorJournal] AS [Journal] ON [Journal].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] = 11 LEFT JOIN [FMS_CreditorInitialLoad] AS [Initial] ON [Initial].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] = 14 LEFT JOIN [FMS_CreditorTransaction] AS [First] ON [First].[ID] = (SELECT MIN([T].[ID]) FROM [FMS_CreditorTransaction] AS [T] WHERE [T].[DocumentTypeID] = [Line].[DocRefTypeID] AND [T].[DocumentReferenceID] = [Line].[DocRefID])) AS [CreditorPaymentLines] %WHERE_Condition%',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A payment''s lines with the document each pays, its first posting''s amount and dates: %WHERE_Condition% the payment.', 'Payment lines'),
+('grdDebtorAcctTxn',
+ 'SELECT * FROM (SELECT [Lines].*, CASE WHEN [Lines].[PaymentReferenceID] = 0 OR [Lines].[PaymentReferenceID] = [Lines].[DocumentReferenceID] THEN [Lines].[Reference] END AS [OtherReference] FROM (SELECT [Txn].[ID], [Txn].[DebtorID], [Txn].[DocumentTypeID], [Txn].[DocumentReferenceID], [Txn].[PaymentTypeID], [Txn].[PaymentReferenceID], [Txn].[HideOnStatement], [Txn].[RecordDate] AS [RecDate], ISNULL([Txn].[TransactionDate], [Txn].[RecordDate]) AS [TxnDate], [Txn].[TransactionAmount] AS [TxnAmount], [TxnPeriod].[GLPeriod], ISNULL([TxnType_ML].[Description], ISNULL([TxnType].[Description], '''')) AS [TransType], ISNULL([DocType].[Code], '''') AS [DocType], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceNo] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptNo] END, '''') AS [Reference], CASE WHEN [PayReceipt].[ID] IS NOT NULL THEN [PayReceipt].[ReceiptNo] WHEN [PayJournal].[ID] IS NOT NULL THEN [PayJournal].[JournalNo] WHEN [PayCredit].[ID] IS NOT NULL THEN [PayCredit].[InvoiceNo] END AS [PymtReference], (SELECT SUM([DocTxn].[TransactionAmount]) FROM [FMS_DebtorTransaction] AS [DocTxn] INNER JOIN [FMS_GL_Calendar] AS [DocPeriod] ON [DocPeriod].[ID] = [DocTxn].[GLPeriodID] WHERE [DocTxn].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [DocTxn].[DocumentReferenceID] = [Txn].[DocumentReferenceID] AND [DocPeriod].[GLPeriod] <= %PERIOD%) AS [OS_BALANCE] FROM [FMS_DebtorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN [Debtor] ON [Debtor].[ID] = [Txn].[DebtorID] LEFT JOIN [Param] AS [TxnType] ON [TxnType].[ID] = [Txn].[TransactionTypeID] LEFT JOIN [Param_ML] AS [TxnType_ML] ON [TxnType_ML].[ParamID] = [TxnType].[ID] AND [TxnType_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Txn].[DocumentTypeID] LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (1, 4) LEFT JOIN [FMS_DebtorJournal] AS [Journal] ON [Journal].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 12 LEFT JOIN [FMS_DebtorInitialLoad] AS [Initial] ON [Initial].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 13 LEFT JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (3, 5, 6, 20) LEFT JOIN [Param] AS [PayType] ON [PayType].[ID] = [Txn].[PaymentTypeID] LEFT JOIN [FMS_CashReceiptsHeader] AS [PayReceipt] ON [PayReceipt].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 3 LEFT JOIN [FMS_DebtorJournal] AS [PayJournal] ON [PayJournal].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 12 LEFT JOIN [FMS_InvoiceHeader] AS [PayCredit] ON [PayCredit].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 4 WHERE ([Txn].[DebtorID] = %DEBTOR_ID% OR (%IncludeChildDebtors% = 1 AND [Debtor].[ParentID] = %DEBTOR_ID%)) AND [TxnPeriod].[GLPeriod] <= %PERIOD%) AS [Lines] WHERE [Lines].[OS_BALANCE] <> 0 OR [Lines].[GLPeriod] = %PERIOD%) AS [DebtorAcctTxn]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A debtor''s statement: each posting up to period %PERIOD% of its documents still owing then, and every posting of the period; %DEBTOR_ID% the debtor, %IncludeChildDebtors% 1 with its children, %LangID% the language.', 'Debtor statement'),
+('grdDebtorAcctTxn_Statement',
+ 'SELECT * FROM (SELECT [Lines].*, CASE WHEN [Lines].[PaymentReferenceID] = 0 OR [Lines].[PaymentReferenceID] = [Lines].[DocumentReferenceID] THEN [Lines].[Reference] END AS [OtherReference] FROM (SELECT [Txn].[ID], [Txn].[DebtorID], [Txn].[DocumentTypeID], [Txn].[DocumentReferenceID], [Txn].[PaymentTypeID], [Txn].[PaymentReferenceID], [Txn].[HideOnStatement], [Txn].[RecordDate] AS [RecDate], ISNULL([Txn].[TransactionDate], [Txn].[RecordDate]) AS [TxnDate], [Txn].[TransactionAmount] AS [TxnAmount], [TxnPeriod].[GLPeriod], ISNULL([TxnType_ML].[Description], ISNULL([TxnType].[Description], '''')) AS [TransType], ISNULL([DocType].[Code], '''') AS [DocType], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceNo] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptNo] END, '''') AS [Reference], CASE WHEN [PayReceipt].[ID] IS NOT NULL THEN [PayReceipt].[ReceiptNo] WHEN [PayJournal].[ID] IS NOT NULL THEN [PayJournal].[JournalNo] WHEN [PayCredit].[ID] IS NOT NULL THEN [PayCredit].[InvoiceNo] END AS [PymtReference], (SELECT SUM([DocTxn].[TransactionAmount]) FROM [FMS_DebtorTransaction] AS [DocTxn] INNER JOIN [FMS_GL_Calendar] AS [DocPeriod] ON [DocPeriod].[ID] = [DocTxn].[GLPeriodID] WHERE [DocTxn].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [DocTxn].[DocumentReferenceID] = [Txn].[DocumentReferenceID] AND [DocPeriod].[GLPeriod] <= %PERIOD%) AS [OS_BALANCE] FROM [FMS_DebtorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN [Debtor] ON [Debtor].[ID] = [Txn].[DebtorID] LEFT JOIN [Param] AS [TxnType] ON [TxnType].[ID] = [Txn].[TransactionTypeID] LEFT JOIN [Param_ML] AS [TxnType_ML] ON [TxnType_ML].[ParamID] = [TxnType].[ID] AND [TxnType_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Txn].[DocumentTypeID] LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (1, 4) LEFT JOIN [FMS_DebtorJournal] AS [Journal] ON [Journal].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 12 LEFT JOIN [FMS_DebtorInitialLoad] AS [Initial] ON [Initial].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 13 LEFT JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (3, 5, 6, 20) LEFT JOIN [Param] AS [PayType] ON [PayType].[ID] = [Txn].[PaymentTypeID] LEFT JOIN [FMS_CashReceiptsHeader] AS [PayReceipt] ON [PayReceipt].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 3 LEFT JOIN [FMS_DebtorJournal] AS [PayJournal] ON [PayJournal].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 12 LEFT JOIN [FMS_InvoiceHeader] AS [PayCredit] ON [PayCredit].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 4 WHERE ([Txn].[DebtorID] = %DEBTOR_ID% OR (%IncludeChildDebtors% = 1 AND [Debtor].[ParentID] = %DEBTOR_ID%)) AND [TxnPeriod].[GLPeriod] <= %PERIOD%) AS [Lines] WHERE [Lines].[OS_BALANCE] <> 0) AS [DebtorAcctTxn]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A debtor''s statement of outstanding documents only: each posting up to period %PERIOD% of its documents still owing then; %DEBTOR_ID%, %IncludeChildDebtors%, %LangID% as grdDebtorAcctTxn.', 'Debtor statement, outstanding only'),
+('grdDebtorAcctTxn_InvOnly',
+ 'SELECT * FROM (SELECT [Lines].*, CASE WHEN [Lines].[PaymentReferenceID] = 0 OR [Lines].[PaymentReferenceID] = [Lines].[DocumentReferenceID] THEN [Lines].[Reference] END AS [OtherReference], CASE WHEN [Lines].[PaymentReferenceID] <> 0 AND [Lines].[PaymentReferenceID] <> [Lines].[DocumentReferenceID] THEN [Lines].[TxnAmount] END AS [PaymentAmount] FROM (SELECT [Txn].[ID], [Txn].[DebtorID], [Txn].[DocumentTypeID], [Txn].[DocumentReferenceID], [Txn].[PaymentTypeID], [Txn].[PaymentReferenceID], [Txn].[HideOnStatement], [Txn].[RecordDate] AS [RecDate], ISNULL([Txn].[TransactionDate], [Txn].[RecordDate]) AS [TxnDate], [Txn].[TransactionAmount] AS [TxnAmount], [TxnPeriod].[GLPeriod], ISNULL([TxnType_ML].[Description], ISNULL([TxnType].[Description], '''')) AS [TransType], ISNULL([DocType].[Code], '''') AS [DocType], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceNo] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptNo] END, '''') AS [Reference], CASE WHEN [PayReceipt].[ID] IS NOT NULL THEN [PayReceipt].[ReceiptNo] WHEN [PayJournal].[ID] IS NOT NULL THEN [PayJournal].[JournalNo] WHEN [PayCredit].[ID] IS NOT NULL THEN [PayCredit].[InvoiceNo] END AS [PymtReference], (SELECT SUM([DocTxn].[TransactionAmount]) FROM [FMS_DebtorTransaction] AS [DocTxn] INNER JOIN [FMS_GL_Calendar] AS [DocPeriod] ON [DocPeriod].[ID] = [DocTxn].[GLPeriodID] WHERE [DocTxn].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [DocTxn].[DocumentReferenceID] = [Txn].[DocumentReferenceID] AND [DocPeriod].[GLPeriod] <= %PERIOD%) AS [OS_BALANCE] FROM [FMS_DebtorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN [Debtor] ON [Debtor].[ID] = [Txn].[DebtorID] LEFT JOIN [Param] AS [TxnType] ON [TxnType].[ID] = [Txn].[TransactionTypeID] LEFT JOIN [Param_ML] AS [TxnType_ML] ON [TxnType_ML].[ParamID] = [TxnType].[ID] AND [TxnType_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Txn].[DocumentTypeID] LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (1, 4) LEFT JOIN [FMS_DebtorJournal] AS [Journal] ON [Journal].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 12 LEFT JOIN [FMS_DebtorInitialLoad] AS [Initial] ON [Initial].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 13 LEFT JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (3, 5, 6, 20) LEFT JOIN [Param] AS [PayType] ON [PayType].[ID] = [Txn].[PaymentTypeID] LEFT JOIN [FMS_CashReceiptsHeader] AS [PayReceipt] ON [PayReceipt].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 3 LEFT JOIN [FMS_DebtorJournal] AS [PayJournal] ON [PayJournal].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 12 LEFT JOIN [FMS_InvoiceHeader] AS [PayCredit] ON [PayCredit].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 4 WHERE ([Txn].[DebtorID] = %DEBTOR_ID% OR (%IncludeChildDebtors% = 1 AND [Debtor].[ParentID] = %DEBTOR_ID%)) AND [TxnPeriod].[GLPeriod] <= %PERIOD%) AS [Lines] WHERE [Lines].[OS_BALANCE] <> 0 OR [Lines].[GLPeriod] = %PERIOD%) AS [DebtorAcctTxn]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A debtor''s invoice statement: as grdDebtorAcctTxn, with each payment''s amount as PaymentAmount.', 'Debtor invoice statement')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
+VALUES ('grdCashReceiptAllocation', 'InvoiceNo', 'Invoice', '', 1, 100),
+       ('grdCashReceiptAllocation', 'DocTypeCode', 'Type', '', 2, 60),
+       ('grdCashReceiptAllocation', 'DocReference', 'Document', '', 3, 120),
+       ('grdCashReceiptAllocation', 'DocumentDate', 'Date', 'd', 4, 90),
+       ('grdCashReceiptAllocation', 'Amount', 'Paid', 'N2', 5, 90),
+       ('grdCashReceiptAllocation', 'DiscountAmount', 'Discount', 'N2', 6, 90),
+       ('grdCashReceiptAllocation', 'Notes', 'Notes', '', 7, 200),
+       ('grdCashReceiptLines', 'Debtor', 'Debtor', '', 1, 90),
+       ('grdCashReceiptLines', 'DocType', 'Type', '', 2, 100),
+       ('grdCashReceiptLines', 'DocumentNo', 'Document', '', 3, 110),
+       ('grdCashReceiptLines', 'Reference', 'Reference', '', 4, 150),
+       ('grdCashReceiptLines', 'DocumentDate', 'Date', 'd', 5, 90),
+       ('grdCashReceiptLines', 'AmountPaid', 'Paid', 'N2', 6, 90),
+       ('grdCashReceiptLines', 'DiscountAllowed', 'Discount', 'N2', 7, 90),
+       ('grdCashReceiptLines', 'Adjustments', 'Adjustments', 'N2', 8, 90),
+       ('grdCashReceiptLines', 'WithholdingTaxAmount', 'Withholding tax', 'N2', 9, 90),
+       ('grdCreditorPaymentLines', 'Reference', 'Reference', '', 1, 150),
+       ('grdCreditorPaymentLines', 'OriginalDate', 'Date', 'd', 2, 90),
+       ('grdCreditorPaymentLines', 'DueDate', 'Due', 'd', 3, 90),
+       ('grdCreditorPaymentLines', 'OriginalAmount', 'Amount', 'N2', 4, 90),
+       ('grdCreditorPaymentLines', 'AmountPaid', 'Paid', 'N2', 5, 90),
+       ('grdCreditorPaymentLines', 'Adjustments', 'Adjustments', 'N2', 6, 90),
+       ('grdCreditorPaymentLines', 'WithholdingTaxAmount', 'Withholding tax', 'N2', 7, 90),
+       ('grdCreditorPaymentLines', 'PaymentReference', 'Payment reference', '', 8, 150)
+GO
+-- The debtor statement's layout (DEBTOR_ACCOUNT_PRINTINGFORMAT, clsDebtorAccountPrint): each Code a section, TextField4 its
+-- markup, NumField1 its height and NumField2 the page height (DocumentHeader); the lines stand at %LineY1% from the page top.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated])
+VALUES ('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'DocumentHeader', 'Statement header',
+ '<REPORT WIDTH="210" HEIGHT="297" FONT-NAME="Arial" FONT-SIZE="9"><HEADER HEIGHT="0"><LABEL X="10" Y="10" WIDTH="100" HEIGHT="8" FONT-SIZE="14" FONT-BOLD="TRUE">Statement</LABEL><LABEL X="120" Y="10" WIDTH="80" HEIGHT="6" ALIGN="RIGHT">%StatementPeriod% %StatementEndDate%</LABEL><LABEL X="10" Y="22" WIDTH="90" HEIGHT="20" WRAP-TEXT="TRUE">%CompanyInfo%</LABEL><LABEL X="110" Y="22" WIDTH="90" HEIGHT="25" WRAP-TEXT="TRUE">%DebtorDetails%</LABEL><LABEL X="10" Y="52" WIDTH="25" HEIGHT="5" FONT-BOLD="TRUE">Date</LABEL><LABEL X="36" Y="52" WIDTH="33" HEIGHT="5" FONT-BOLD="TRUE">Type</LABEL><LABEL X="70" Y="52" WIDTH="48" HEIGHT="5" FONT-BOLD="TRUE">Reference</LABEL><LABEL X="120" Y="52" WIDTH="24" HEIGHT="5" ALIGN="RIGHT" FONT-BOLD="TRUE">Debit</LABEL><LABEL X="145" Y="52" WIDTH="24" HEIGHT="5" ALIGN="RIGHT" FONT-BOLD="TRUE">Credit</LABEL><LABEL X="170" Y="52" WIDTH="30" HEIGHT="5" ALIGN="RIGHT" FONT-BOLD="TRUE">Balance</LABEL><LINE X1="10" Y1="58" X2="200" Y2="58"/></HEADER>',
+ 60, 297, GETDATE()),
+('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'DebtorName', 'Debtor heading',
+ '<BODY HEIGHT="0"><LABEL X="10" Y="%LineY1%" WIDTH="150" HEIGHT="5" FONT-BOLD="TRUE">%DebtorNo% %DebtorName%</LABEL></BODY>', 6, 0, GETDATE()),
+('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'LineDetail', 'Statement line',
+ '<BODY HEIGHT="0"><LABEL X="10" Y="%LineY1%" WIDTH="25" HEIGHT="5">%RecDate%</LABEL><LABEL X="36" Y="%LineY1%" WIDTH="33" HEIGHT="5">%TransType%</LABEL><LABEL X="70" Y="%LineY1%" WIDTH="48" HEIGHT="5">%Reference%</LABEL><LABEL X="120" Y="%LineY1%" WIDTH="24" HEIGHT="5" ALIGN="RIGHT">%Debit%</LABEL><LABEL X="145" Y="%LineY1%" WIDTH="24" HEIGHT="5" ALIGN="RIGHT">%Credit%</LABEL><LABEL X="170" Y="%LineY1%" WIDTH="30" HEIGHT="5" ALIGN="RIGHT">%OS_BALANCE%</LABEL></BODY>', 5, 0, GETDATE()),
+('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'PageFooter', 'Page footer',
+ '<FOOTER HEIGHT="0"><LABEL X="10" Y="282" WIDTH="190" HEIGHT="5" ALIGN="CENTER">Continued: page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 20, 0, GETDATE()),
+('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'DocumentFooter', 'Statement footer with the ageing',
+ '<FOOTER HEIGHT="0"><LINE X1="10" Y1="262" X2="200" Y2="262"/><LABEL X="10" Y="264" WIDTH="30" HEIGHT="5">Current</LABEL><LABEL X="42" Y="264" WIDTH="30" HEIGHT="5">30 days</LABEL><LABEL X="74" Y="264" WIDTH="30" HEIGHT="5">60 days</LABEL><LABEL X="106" Y="264" WIDTH="30" HEIGHT="5">90 days</LABEL><LABEL X="138" Y="264" WIDTH="30" HEIGHT="5">120 days</LABEL><LABEL X="170" Y="264" WIDTH="30" HEIGHT="5" FONT-BOLD="TRUE">Total due</LABEL><LABEL X="10" Y="270" WIDTH="30" HEIGHT="5">%CURRENT%</LABEL><LABEL X="42" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE30%</LABEL><LABEL X="74" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE60%</LABEL><LABEL X="106" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE90%</LABEL><LABEL X="138" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE120%</LABEL><LABEL X="170" Y="270" WIDTH="30" HEIGHT="5" FONT-BOLD="TRUE">%TOTALDUE%</LABEL><LABEL X="10" Y="282" WIDTH="190" HEIGHT="5" ALIGN="CENTER">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 35, 0, GETDATE())
 GO
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)

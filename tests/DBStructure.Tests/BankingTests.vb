@@ -85,4 +85,40 @@ Public Class BankingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub POSTakingsAreGatheredIntoNumberedDepositsByAccountDayPaymentTypeAndStore()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
+        Dim lCashID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CASH", ePaymentType.Cash)
+        Dim lCardID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CARD", ePaymentType.CreditCard)
+        Dim lReceiptIDs As New List(Of Long)
+        ' Three takings of store 4 on 20 March (two in cash, one by card), and one receipt that no store took.
+        For Each objReceipt In {New With {.Method = lCashID, .Store = 4, .Amount = 50D}, New With {.Method = lCashID, .Store = 4, .Amount = 30D},
+                                New With {.Method = lCardID, .Store = 4, .Amount = 20D}, New With {.Method = lCashID, .Store = 0, .Amount = 90D}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [ReceiptDate], [BankAccountID], [PaymentMethodID], [WarehouseID], [TotalAmount]) VALUES ('R', '', '2026-03-20 10:30:00', 5, @Method, @Store, @Amount)",
+                                                           New Hashtable From {{"@Method", objReceipt.Method}, {"@Store", objReceipt.Store}, {"@Amount", objReceipt.Amount}}))
+            lReceiptIDs.Add(typConnection.dbcConnector.Identity())
+        Next
+        ' A float of 10.00 paid out of the store's cash that day.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PaymentDate], [BankAccountID], [PaymentMethodID], [WarehouseID], [Amount]) VALUES ('PP1', '2026-03-20 16:00:00', 5, @Method, 4, 10)",
+                                                       New Hashtable From {{"@Method", lCashID}}))
+
+        Assert.True(clsBankReconciliation.CreateDeposits(typConnection))
+
+        Dim typCash As cls_FMS_BankDeposit = clsBankDeposit.GetFMS_BankDeposit(" WHERE [PaymentTypeID] = " & lCashID, typConnection)
+        Dim typCard As cls_FMS_BankDeposit = clsBankDeposit.GetFMS_BankDeposit(" WHERE [PaymentTypeID] = " & lCardID, typConnection)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BankDeposit]").Rows.Count)
+        Assert.Equal({"DEP0001", "DEP0002"}, {typCash.DepositNo, typCard.DepositNo}.OrderBy(Function(s) s).ToArray())
+        Assert.Equal(5L, typCash.BankAccountID)
+        Assert.Equal(4L, typCash.WarehouseID)
+        Assert.Equal(#3/20/2026#, typCash.ReceiptDate)
+        Dim dtaReceipts As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [BankDepositID] FROM [FMS_CashReceiptsHeader] ORDER BY [ID]")
+        Assert.Equal({typCash.ID, typCash.ID, typCard.ID, 0L}, dtaReceipts.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("BankDepositID"))).ToArray())
+        Assert.Equal(typCash.ID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DepositID] FROM [FMS_PromptPayment]").Rows(0)(0)))
+        ' Takings already deposited are not gathered again.
+        Assert.True(clsBankReconciliation.CreateDeposits(typConnection))
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BankDeposit]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -1,0 +1,108 @@
+''' <summary>Receivables, cash receipts and statements: what a receipt can pay on each document of its invoices, a receipt read back with the documents it pays, and the debtor's statement; on the stand-in database.</summary>
+Public Class ReceiptTests
+
+    ''' <summary>An invoice billing two service charges (SC0001 of 60.00 in two lines, SC0002 of 40.00); returns its ID.</summary>
+    Private Shared Function AddChargesInvoice(ByVal typConnection As clsConnectionVars, ByVal sInvoiceNo As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES (@No, '2026-03-10', 7, 100)", New Hashtable From {{"@No", sInvoiceNo}}))
+        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity()
+        For Each objLine In {New With {.ID = 501, .No = "SC0001", .Amount = 35}, New With {.ID = 501, .No = "SC0001", .Amount = 25}, New With {.ID = 502, .No = "SC0002", .Amount = 40}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceLines] ([InvoiceHeaderID], [Qty], [Amount], [TextField1], [NumField1], [NumField7], [DateField1]) VALUES (@InvoiceID, 1, @Amount, @No, @DocID, 3, '2026-03-08')",
+                                                           New Hashtable From {{"@InvoiceID", lInvoiceID}, {"@Amount", objLine.Amount}, {"@No", objLine.No}, {"@DocID", objLine.ID}}))
+        Next
+        Return lInvoiceID
+    End Function
+
+    ''' <summary>A receipt dated dteDate with one allocation to a service charge of the invoice; returns the receipt's ID.</summary>
+    Private Shared Function AddReceiptPaying(ByVal typConnection As clsConnectionVars, ByVal dteDate As Date, ByVal lInvoiceID As Long, ByVal lChargeID As Long, ByVal decAmount As Decimal, ByVal decDiscount As Decimal) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [TotalAmount]) VALUES ('', '', '', @Date, 7, @Amount)", New Hashtable From {{"@Date", dteDate}, {"@Amount", decAmount}}))
+        Dim lReceiptID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptSubLine] ([CashReceiptsHeaderID], [DocumentRefID], [DocumentType], [Amount], [DiscountAmount], [InvoiceID], [Notes]) VALUES (@ReceiptID, @ChargeID, 3, @Amount, @Discount, @InvoiceID, '')",
+                                                       New Hashtable From {{"@ReceiptID", lReceiptID}, {"@ChargeID", lChargeID}, {"@Amount", decAmount}, {"@Discount", decDiscount}, {"@InvoiceID", lInvoiceID}}))
+        Return lReceiptID
+    End Function
+
+    <Fact>
+    Public Sub InvoiceDocumentsShowWhatTheReceiptHoldsAndWhatIsOutstandingAtItsDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoiceID As Long = AddChargesInvoice(typConnection, "INV0001")
+        AddChargesInvoice(typConnection, "INV0002")
+        AddReceiptPaying(typConnection, #3/10/2026#, lInvoiceID, 501, 25, 5)
+        AddReceiptPaying(typConnection, #3/20/2026#, lInvoiceID, 502, 10, 0)
+        Dim lFolioID As Long = AddReceiptPaying(typConnection, #3/15/2026#, lInvoiceID, 502, 20, 0)
+
+        Dim dtvLines As DataView = clsCashReceiptSubLine.GetInvoiceSubLines(New List(Of Long) From {lInvoiceID}, #3/15/2026 10:15:00 AM#, lFolioID, typConnection)
+
+        Assert.Equal(2, dtvLines.Count)
+        dtvLines.Sort = "DocumentRefID"
+        ' SC0001 (60.00) less the earlier receipt's 25.00 paid and 5.00 allowed; this receipt holds nothing on it.
+        Assert.Equal("SC0001", dtvLines(0)("DocReference"))
+        Assert.Equal(30D, CDec(dtvLines(0)("Outstanding")))
+        Assert.Equal(0D, CDec(dtvLines(0)("Amount")))
+        Assert.Equal("INV0001", dtvLines(0)("InvoiceNo"))
+        ' SC0002 (40.00): the later receipt is after the cut-off, and this receipt's own 20.00 is shown as what it holds.
+        Assert.Equal(40D, CDec(dtvLines(1)("Outstanding")))
+        Assert.Equal(20D, CDec(dtvLines(1)("Amount")))
+        Assert.Equal(lFolioID, CLng(dtvLines(1)("CashReceiptsHeaderID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptIsReadBackWithTheDocumentsItsLinesAndAllocationsPay()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        Dim lInvoiceID As Long = AddChargesInvoice(typConnection, "INV0001")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_InvoiceHeader] SET [CustID] = @DebtorID, [TextField13] = 'PO 88' WHERE [ID] = @InvoiceID", New Hashtable From {{"@DebtorID", lDebtorID}, {"@InvoiceID", lInvoiceID}}))
+        Dim lReceiptID As Long = AddReceiptPaying(typConnection, #3/15/2026#, lInvoiceID, 501, 60, 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocTypeID, @InvoiceID, 60)",
+                                                       New Hashtable From {{"@ReceiptID", lReceiptID}, {"@DocTypeID", lInvoiceDocTypeID}, {"@InvoiceID", lInvoiceID}}))
+
+        Dim typReceipt As cls_FMS_CashReceiptsHeader = clsCashReceipt.GetCashReceiptDetail(lReceiptID, typConnection)
+
+        Dim typLine As cls_FMS_CashReceiptsLines = Assert.Single(typReceipt.Details)
+        Assert.Equal(60D, typLine.AmountPaid)
+        Assert.Equal("D007", typLine._DebtorNo)
+        Assert.Equal("INV0001", typLine._DocumentNo)
+        Assert.Equal("PO 88", typLine._Reference)
+        Assert.Equal(#3/10/2026#, typLine._DocumentDate)
+        Dim typSubLine As cls_FMS_CashReceiptSubLine = Assert.Single(typReceipt.SubLines)
+        Assert.Equal("INV0001", typSubLine._InvoiceNo)
+        Assert.Equal("SC0001", typSubLine._DocReference)
+        Assert.Equal(#3/8/2026#, typSubLine._DocumentDate)
+        Assert.Equal(60D, typSubLine.Amount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorStatementOfAPeriodPrintsToPdf()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim typCompany As New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .ABN = "12 345 678 901"}
+        typCompany.PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}
+        typCompany.OperationAddress = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(typCompany, typConnection))
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lInvoiceTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
+        Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D007', 'Acme Stores', 60)"))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        Dim lInvoiceID As Long = AddChargesInvoice(typConnection, "INV0001")
+        Dim lReceiptID As Long = AddReceiptPaying(typConnection, #3/15/2026#, lInvoiceID, 501, 40, 0)
+        ' The invoice of 100.00 and the receipt of 40.00 against it, both posted in March.
+        For Each objPosting In {New With {.TxnType = lInvoiceTxnTypeID, .PayType = 0L, .PayID = 0L, .Amount = 100D}, New With {.TxnType = lReceiptTxnTypeID, .PayType = lReceiptDocTypeID, .PayID = lReceiptID, .Amount = -40D}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_DebtorTransaction] ([TransactionTypeID], [DocumentTypeID], [DocumentReferenceID], [DebtorID], [RecordDate], [TransactionAmount], [GLPeriodID], [PaymentTypeID], [PaymentReferenceID]) VALUES (@TxnType, @DocType, @InvoiceID, @DebtorID, '2026-03-15', @Amount, @PeriodID, @PayType, @PayID)",
+                                                           New Hashtable From {{"@TxnType", objPosting.TxnType}, {"@DocType", lInvoiceDocTypeID}, {"@InvoiceID", lInvoiceID}, {"@DebtorID", lDebtorID}, {"@Amount", objPosting.Amount}, {"@PeriodID", lPeriodID}, {"@PayType", objPosting.PayType}, {"@PayID", objPosting.PayID}}))
+        Next
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+
+        Assert.True(clsDebtorAccountPrint.PrintDebtorAccountToPDF(lDebtorID, lPeriodID, sFolder, "D007.pdf", typConnection))
+
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.True(File.Exists(sFolder & "D007.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
