@@ -9364,6 +9364,9 @@ VALUES ('grdCashReceiptAllocation', 'InvoiceNo', 'Invoice', '', 1, 100),
        ('grdCreditorPaymentLines', 'WithholdingTaxAmount', 'Withholding tax', 'N2', 7, 90),
        ('grdCreditorPaymentLines', 'PaymentReference', 'Payment reference', '', 8, 150)
 GO
+-- The cash receipt statuses (NumField1 holds e_CashReceiptStatus): a rolled-back receipt is Corrected, its reversal Correcting.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CASH_RECEIPT_STATUS', 'ENT', 'Entered', 0), ('CASH_RECEIPT_STATUS', 'CORR', 'Corrected', 1), ('CASH_RECEIPT_STATUS', 'CRNG', 'Correcting', 2)
+GO
 -- The debtor statement's layout (DEBTOR_ACCOUNT_PRINTINGFORMAT, clsDebtorAccountPrint): each Code a section, TextField4 its
 -- markup, NumField1 its height and NumField2 the page height (DocumentHeader); the lines stand at %LineY1% from the page top.
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated])

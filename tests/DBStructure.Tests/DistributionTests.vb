@@ -59,4 +59,45 @@ Public Class DistributionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub UpdatedManualInvoiceIsDistributedIntoOneJournal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.chlHandler.UserID)
+        Try
+            Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+            AddParam(typConnection, "JOURNAL_TYPE", "GEN", 1)
+            AddParam(typConnection, "JOURNAL_TYPE", "REVAL", 12)
+            Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
+            AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+            Dim lManualID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
+            ' Sales 100.00 and GST 10.00 against trade debtors (GL account 12, the client's) 110.00.
+            Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = Today, .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110,
+                .ExchangeRate = 1, .NumField10 = lManualID, .GLPeriodID = lPeriodID}
+            typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 110, .LineID = 1, .Notes = "Storage"}}
+            typInvoice.InvoiceDistributions = {New cls_FMS_InvoiceDistribution With {.GL_AccountID = 41, .Description = "Sales", .Amount = -100},
+                                               New cls_FMS_InvoiceDistribution With {.GL_AccountID = 23, .Description = "GST", .Amount = -10},
+                                               New cls_FMS_InvoiceDistribution With {.GL_AccountID = 12, .Description = "Debtors", .Amount = 110}}
+            Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+            ' The invoice has been updated into the debtors' ledger.
+            Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_InvoiceHeader] SET [StatusID] = @StatusID WHERE [ID] = @ID", New Hashtable From {{"@StatusID", clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Updated, typConnection)}, {"@ID", typInvoice.ID}}))
+            Dim lstJournalIDs As New List(Of Long)
+
+            Assert.True(New clsDistributions_Invoice().GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_InvoiceHeader]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim lJournalID As Long = Assert.Single(lstJournalIDs)
+            Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection)
+            Assert.Equal(110.0, typJournal.Amount)
+            Assert.Equal(lPeriodID, typJournal.GL_PeriodID)
+            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [GL_AccountID]")
+            Assert.Equal({12L, 23L, 41L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+            Assert.Equal({110D, -10D, -100D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+            Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+            Assert.Equal(DBConnector.YesNoType.Yes, clsInvoiceHeader.GetFMS_InvoiceHeader(typInvoice.ID, typConnection).IsDistributed)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
 End Class

@@ -186,8 +186,8 @@ Public Class PayablesTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22; it sets up nothing else.</summary>
-    Private Class TradeCreditorsLedger
+    ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22, its trade debtors account GL account 12; it sets up nothing else.</summary>
+    Friend Class ClientLedger
         Implements ClientSpecificInterface.iGeneralLedger
         Public Function SetTradeCreditor_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeCreditor_GLDetails
             lGLAccountID = 22
@@ -218,7 +218,8 @@ Public Class PayablesTests
             Return False
         End Function
         Public Function SetTradeDebtors_GLAccountID_GLLocationID(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeDebtors_GLAccountID_GLLocationID
-            Return False
+            lGLAccountID = 12
+            Return True
         End Function
         Public Function SetTradeDebtors_ByCustGroup(lCustomerGroupID As Long, ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeDebtors_ByCustGroup
             Return False
@@ -261,7 +262,7 @@ Public Class PayablesTests
     <Fact>
     Public Sub UpdatingAnInvoiceOpensItInTheCreditorsLedgerAndRaisesTheBalanceOwed()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New TradeCreditorsLedger}, typConnection)
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger}, typConnection)
         Try
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim lYearID As Long
@@ -295,7 +296,7 @@ Public Class PayablesTests
     <Fact>
     Public Sub InvoiceWhoseTradeCreditorsLineDiffersFromItsTotalIsNotUpdated()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New TradeCreditorsLedger}, typConnection)
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger}, typConnection)
         Try
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             OpenMarch2026(typConnection, 0)

@@ -105,4 +105,37 @@ Public Class ReceiptTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub RolledBackReceiptIsReversedAndReopensTheInvoiceItPaid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Dim lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 110, .PaymentReference = "EFT 42", .ExchangeRate = 1, .BatchReferenceNo = ""}
+        typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 110,
+                              ._DebtorID = lDebtorID, ._OpeningBalance = 110, ._OriginalAmount = 110, ._OriginalDate = #3/10/2026#, ._DueDate = #4/9/2026#}}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceipt.GetSQL_InsertCashReceipt(typReceipt, True, lPeriodID, typConnection)))
+        Dim lReceiptID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CashReceiptsHeader]").Rows(0)("ID"))
+
+        Assert.True(clsCashReceipt.RollbackCommittedCashReceipt(lReceiptID, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typOriginal As cls_FMS_CashReceiptsHeader = clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(lReceiptID, typConnection)
+        Dim typReversal As cls_FMS_CashReceiptsHeader = clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(" WHERE [ReceiptNo] = 'R0001R'", typConnection)
+        Assert.Equal(CLng(clsCashReceiptStatusVar.GetValue(e_CashReceiptStatus.Corrected, typConnection, ManageParameters.ReturnTypes.ID)), typOriginal.StatusID)
+        Assert.Equal(CLng(clsCashReceiptStatusVar.GetValue(e_CashReceiptStatus.Correcting, typConnection, ManageParameters.ReturnTypes.ID)), typReversal.StatusID)
+        Assert.Equal(-110D, typReversal.TotalAmount)
+        Assert.Equal(-110D, Assert.Single(clsCashReceiptsLines.GetCashReceiptLines(typReversal.ID, typConnection, False)).AmountPaid)
+        ' The reversal posts +110 against the invoice, which owes 110 again.
+        Dim rowLast As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [TransactionAmount], [ClosingBalanceAmount] FROM [FMS_DebtorTransaction] WHERE [DocumentReferenceID] = " & typInvoice.ID & " ORDER BY [ID] DESC").Rows(0)
+        Assert.Equal(110D, CDec(rowLast("TransactionAmount")))
+        Assert.Equal(110D, CDec(rowLast("ClosingBalanceAmount")))
+        Assert.Equal(110.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -62,7 +62,7 @@ Public Class ReceivablesTests
     End Sub
 
     ''' <summary>Saves an invoice of 110.00 to a new debtor owing 110.00 and posts it to the debtor's ledger; returns the invoice.</summary>
-    Private Shared Function PostedInvoice(ByVal typConnection As clsConnectionVars, ByVal lInvoiceDocTypeID As Long, ByVal lPeriodID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader
+    Friend Shared Function PostedInvoice(ByVal typConnection As clsConnectionVars, ByVal lInvoiceDocTypeID As Long, ByVal lPeriodID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 110)"))
         lDebtorID = typConnection.dbcConnector.Identity()
         Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
