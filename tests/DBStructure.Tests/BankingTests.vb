@@ -121,4 +121,31 @@ Public Class BankingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub StatementKeepsTheExtraItemItRecordsAndAnExtraIsCancelledByItsStatus()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
+        Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
+        Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
+        Dim lCancelledID As Long = AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "CANCELLED", eReconciliationExtraStatus.Cancelled)
+        Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
+        clsBankRecVariables.Initialise(typConnection)
+        ' Interest of 12.50 that the bank paid and the ledger has not yet recorded.
+        Dim typExtra As New cls_FMS_ReconciliationExtra With {.BankAccountID = typAccount.ID, .TypeID = lIncomeID, .TranDate = #3/30/2026#, .GLAccountID = 45, .Amount = 12.5, .Description = "Interest"}
+        Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-5", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1012.5, .BankAccountID = typAccount.ID}
+        typStatement.Details = {New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.ReconciliationExtra), .StatementDate = #3/30/2026#, ._ReconciliationExtra = typExtra}}
+
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsBankReconciliation.GetSQL_InsertBankReconciliation(typStatement, typConnection)), typConnection.chlHandler.GetMessageHistory())
+
+        Dim lStatementID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BankReconciliation]").Rows(0)("ID"))
+        Dim typDetail As cls_FMS_BankReconciliation_Detail = Assert.Single(clsBankReconciliation.GetBankReconciliation(lStatementID, True, typConnection).Details)
+        Dim typRead As cls_FMS_ReconciliationExtra = clsReconciliationExtra.GetFMS_ReconciliationExtra(typDetail.ReferenceID, typConnection)
+        Assert.Equal("Interest", typRead.Description)
+        Assert.Equal(12.5, typRead.Amount)
+        Assert.Equal(lStatementID, typRead.BankReconciliationID)
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsReconciliationExtra.GetSQL_UpdateStatus(typRead.ID, lCancelledID, typConnection)))
+        Assert.Equal(lCancelledID, clsReconciliationExtra.GetFMS_ReconciliationExtra(typRead.ID, typConnection).StatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
