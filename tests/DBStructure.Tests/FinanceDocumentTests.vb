@@ -155,4 +155,51 @@ Public Class FinanceDocumentTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub OutsideWarehousePurchaseOrderIsReceiptedWithAnAdviceAndMarkedProcessed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typOrder As New cls_GM_PurchaseOrder With {.PurchaseOrderNo = "GM-77", .SupplierCode = "S01", .SupplierName = "Bolt Supplies", .ProductCode = "BOLT10", .ProductDescription = "Bolts", .QtyOrdered = 100}
+        Assert.True(clsGMPurchaseOrder.InsertGM_PurchaseOrder(typOrder, typConnection))
+        Dim lOrderID As Long = clsGMPurchaseOrder.GetGM_PurchaseOrder("GM-77", "BOLT10", typConnection).ID
+
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsGMStockTransactionAdvice.AddStockReceiptAdvice(lOrderID, 60, "", "DD-5", typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+        Assert.True(clsGMStockTransactionAdvice.SetPurchaseOrderProcessed("GM-77", "BOLT10", typConnection))
+
+        Assert.True(clsGMPurchaseOrder.IsExist_GM_PurchaseOrder("GM-77", "BOLT10", typConnection))
+        Assert.Equal(60D, clsGMStockTransactionAdvice.GetPurchaseOrderTotalQtyReceived("GM-77", "BOLT10", typConnection))
+        Assert.Equal(1, clsGMPurchaseOrder.GetGM_PurchaseOrder(lOrderID, typConnection).Processed)
+        ' The receipt advice (message A) takes the docket as its invoice number when none is given.
+        Dim typAdvice As cls_GM_StockTransactionAdvice = clsGMStockTransactionAdvice.GetGM_StockTransactionAdvice(" WHERE [POrderNumber] = 'GM-77'", typConnection)
+        Assert.Equal("A", typAdvice.MessageType)
+        Assert.Equal("DD-5", typAdvice.InvoiceNumber)
+        Assert.Equal(60.0, typAdvice.TransactionQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OutsideWarehouseRequestIsAnsweredWithOneAdviceOfEachKindAndMarkedProcessed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typRequest As New cls_GM_StockTransactionRequest With {.BatchNo = "B12", .LineNumber = 3, .MessageType = "O", .CustomerOrderNo = "CO-9", .CustomerOrderType = "S", .ProductCode = "BOLT10", .DocumentDate = #3/16/2026#, .TransactionQty = 5}
+        Assert.True(clsGMStockTransactionRequest.InsertGM_StockTransactionRequest(typRequest, typConnection))
+        Dim lRequestID As Long = clsGMStockTransactionRequest.GetGM_StockTransactionRequest(" WHERE [BatchNo] = 'B12'", typConnection).ID
+
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        ' An error notification (E) is sent once for a request line; a second one is not written again.
+        Assert.True(clsGMStockTransactionAdvice.AddTransactionAdvice(lRequestID, "E", 0, "", "", "", "No stock", typConnection))
+        Assert.True(clsGMStockTransactionAdvice.AddTransactionAdvice(lRequestID, "E", 0, "", "", "", "No stock", typConnection))
+        Assert.True(clsGMStockTransactionAdvice.AddTransactionAdvice(lRequestID, "D", 5, "CN000001", "DD-7", "INV0003", "", typConnection))
+        Assert.True(clsGMStockTransactionRequest.SetProcessed("B12", 3, typConnection, 44, 0, True))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Dim dtaAdvices As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [MessageType], [CustOrderNo], [LineNumber] FROM [GM_StockTransactionAdvice] ORDER BY [ID]")
+        Assert.Equal({"E", "D"}, dtaAdvices.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MessageType"))).ToArray())
+        Assert.True(dtaAdvices.Rows.Cast(Of DataRow).All(Function(r) CStr(r("CustOrderNo")) = "CO-9" AndAlso CInt(r("LineNumber")) = 3))
+        Dim typRead As cls_GM_StockTransactionRequest = clsGMStockTransactionRequest.GetGM_StockTransactionRequest(lRequestID, typConnection)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.Processed)
+        Assert.Equal(44L, typRead.OrderID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -83,4 +83,27 @@ Public Class TaxTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ManualTaxEntryIsNumberedWithATaxDetailForItsTaxedAndItsTaxFreePart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "MANUAL_TAX", "ThaiTax_ManualEntry", "ManualTaxNo", "MT")
+        Dim typEntry As New cls_ThaiTax_ManualEntry With {.GLPeriodID = 3, .TaxCategory = 1, .TaxCodeID = 11, .GrossAmount = 107, .NetAmount = 100, .TaxAmount = 7, .Percentage = 7,
+            .TaxFreeAmount = 20, .TaxFreeCodeID = 12, .DocTypeID = 5, .DocNo = "TAX-31", .DocDate = #3/14/2026#, .RefCode = "C001", .RefName = "Bolt Supplies", .Description = "Import duty", .UserID = 3, .LastUpdated = #3/14/2026 10:00:00 AM#}
+
+        Assert.True(clsThaiTax_ManualEntry.SaveManualTax(typEntry, False, typConnection))
+
+        Dim typRead As cls_ThaiTax_ManualEntry = clsThaiTax_ManualEntry.GetThaiTax_ManualEntry(" WHERE [ManualTaxNo] = 'MT0001'", typConnection)
+        Assert.Equal("TAX-31", typRead.DocNo)
+        Assert.Equal(107.0, typRead.GrossAmount)
+        Dim dtaDetails As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID], [TaxCodeID], [GrossAmount], [TaxAmount], [DocID] FROM [ThaiTax_Detail] ORDER BY [ID]")
+        Assert.Equal({11L, 12L}, dtaDetails.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("TaxCodeID"))).ToArray())
+        Assert.Equal({7D, 0D}, dtaDetails.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TaxAmount"))).ToArray())
+        Assert.True(dtaDetails.Rows.Cast(Of DataRow).All(Function(r) CLng(r("DocID")) = typRead.ID))
+        ' The tax-free part is marked not claimable.
+        Dim lDetailID As Long = CLng(dtaDetails.Rows(1)("ID"))
+        Assert.True(clsThaiTax_Detail.Update_Claimable(lDetailID, DBConnector.YesNoType.No, typConnection))
+        Assert.Equal(DBConnector.YesNoType.No, clsThaiTax_Detail.GetThaiTax_Detail(lDetailID, typConnection).Claimable)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -1,0 +1,62 @@
+''' <summary>Receivables before invoicing, and fixed assets' depreciation: pre-invoices with their lines and sublines, an asset's depreciation with its transaction; on the stand-in database.</summary>
+Public Class PreInvoiceTests
+
+    <Fact>
+    Public Sub PreInvoiceIsSavedWithItsLinesAndSublinesAndTakesItsTotalsFromTheLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typPreInvoice As New cls_FMS_PreInvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/31/2026#, .Notes = "March storage"}
+        Assert.True(clsPreInvoiceHeader.InsertFMS_PreInvoiceHeader(typPreInvoice, typConnection))
+        typPreInvoice.ID = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_PreInvoiceHeader]").Rows(0)(0))
+        ' Two service charges: 100.00 + 10.00 tax in two charge lines, and 50.00 + 5.00 tax in one.
+        typPreInvoice.InvoiceLines = {New cls_FMS_PreInvoiceLines With {.Qty = 1, .Amount = 110, .NumField2 = 100, .NumField3 = 10, .TextField1 = "SC0001",
+                                          .InvoiceSublines = {New cls_FMS_PreInvoiceSublines With {.TextField1 = "Storage", .NumField1 = 60}, New cls_FMS_PreInvoiceSublines With {.TextField1 = "Handling", .NumField1 = 40}}},
+                                      New cls_FMS_PreInvoiceLines With {.Qty = 1, .Amount = 55, .NumField2 = 50, .NumField3 = 5, .TextField1 = "SC0002",
+                                          .InvoiceSublines = {New cls_FMS_PreInvoiceSublines With {.TextField1 = "Storage", .NumField1 = 50}}}}
+
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsPreInvoiceLines.SavePreInvoiceLines(typPreInvoice, typConnection))
+        Assert.True(clsPreInvoiceHeader.UpdateTotalsFromLines(typPreInvoice.ID, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Dim typRead As cls_FMS_PreInvoiceHeader = clsPreInvoice_ServiceCharge.GetPreInvoiceDetail(typPreInvoice.ID, typConnection)
+        Assert.Equal("March storage", typRead.Notes)
+        Assert.Equal(165.0, typRead.TotalAmount)
+        Assert.Equal(150.0, typRead.SubTotal)
+        Assert.Equal(15.0, typRead.TotalTax)
+        Assert.Equal({"SC0001", "SC0002"}, typRead.InvoiceLines.Select(Function(l) l.TextField1).ToArray())
+        Assert.Equal({1L, 2L}, typRead.InvoiceLines.Select(Function(l) l.LineID).ToArray())
+        Assert.Equal({"Storage", "Handling"}, typRead.InvoiceLines(0).InvoiceSublines.Select(Function(s) s.TextField1).ToArray())
+        Assert.Equal(50.0, Assert.Single(typRead.InvoiceLines(1).InvoiceSublines).NumField1)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AssetDepreciationIsRecordedWithItsTransactionAndSummedOverTheYears()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For nType As Integer = 1 To 6
+            AddParam(typConnection, "ASSET_TRANSACTION_TYPE", CStr(nType), nType)
+        Next
+        AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
+        Dim typAsset As New cls_AMS_Asset With {.ProductID = 1, .LocationID = 3, .PurchaseDate = #7/1/2025#, .PurchaseCost = 1200}
+        Assert.True(clsAsset.InsertAMS_Asset(typAsset, typConnection))
+        ' Two months of 20.00 book and 25.00 tax depreciation in GL year 1, and the initial amounts brought in (year 0), which the sum leaves out.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLYearID], [BookDepr], [TaxDepr]) VALUES (@AssetID, '2025-12-31', 0, 300, 300)", New Hashtable From {{"@AssetID", typAsset.ID}}))
+        For Each dteMonth In {#1/31/2026#, #2/28/2026#}
+            Assert.True(clsAssetDepreciation.InsertAMS_Depreciation(typAsset, New cls_AMS_Depreciation With {.AssetID = typAsset.ID, .TranDate = dteMonth, .DeprDate = dteMonth, .GLYearID = 1, .GLPeriodID = dteMonth.Month, .BookDepr = 20, .TaxDepr = 25}, typConnection))
+        Next
+
+        Dim typSum As cls_SumDepreciation = clsAssetDepreciation.Get_AMS_SumDepreciation(typAsset, typConnection)
+
+        Assert.Equal(40.0, typSum.BookDeprAccum)
+        Assert.Equal(50.0, typSum.TaxDeprAccum)
+        Assert.Equal(#2/28/2026#, typSum.LastDeprDate)
+        Assert.True(clsAssetDepreciation.CheckAMS_HasDepreciation(typAsset.ID, #2/1/2026#, typConnection))
+        Assert.False(clsAssetDepreciation.CheckAMS_HasDepreciation(typAsset.ID, #3/1/2026#, typConnection))
+        Assert.Equal(300.0, clsAssetDepreciation.CheckAMS_HasInitialDepreciation(typAsset.ID, typConnection).BookDepr)
+        ' Each month's depreciation is an asset transaction of type 4, beside the purchase.
+        Dim lDeprTypeID As Long = clsParamVar.GetClass(typConnection, "ASSET_TRANSACTION_TYPE", ManageParameters.ReturnTypes.Code, "4").ID
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [AMS_Transaction] WHERE [AssetID] = " & typAsset.ID & " AND [TypeID] = " & lDeprTypeID).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
