@@ -110,7 +110,7 @@ Public Class clsStandingJNLDetail
 
         Try
             sSQL = " INSERT INTO " & vbCrLf
-            sSQL &= " [FMS_StandingStandingJNLDetail] " & vbCrLf
+            sSQL &= " [FMS_StandingJNLDetail] " & vbCrLf
             sSQL &= " ( " & vbCrLf
             sSQL &= "  [JournalHeaderID] " & vbCrLf
             sSQL &= ", [JournalLineNo] " & vbCrLf

@@ -100,4 +100,60 @@ Public Class DistributionTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DebtorJournalsAreDistributedIntoOneJournalWithTheirOwnLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+        AddParam(typConnection, "JOURNAL_TYPE", "DJNL", 6)
+        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", eDocumentReferenceType.Debtor_Journal)
+        AddAutoNumber(typConnection, "DEBTOR_JOURNAL", "FMS_DebtorJournal", "JournalNo", "DJ")
+        Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
+        Dim lDebtorsID As Long = LedgerTests.AddGLAccount(typConnection, "1200")
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim typJournal As New cls_FMS_DebtorJournal With {.DebtorID = 7, .Amount = 15, .JournalDate = Today, .DueDate = Today.AddDays(30), .GLPeriodID = lPeriodID,
+            .StatusID = clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection), .ExchangeRate = 1}
+        typJournal.JournalDistributions = {New cls_FMS_DebtorJournalDist With {.GL_AccountID = lFeesID, .GL_LocationID = lLocationID, .Description = "Late fee", .Amount = -15},
+                                           New cls_FMS_DebtorJournalDist With {.GL_AccountID = lDebtorsID, .GL_LocationID = lLocationID, .Description = "Debtors", .Amount = 15}}
+        Assert.True(clsDebtorJournal.InsertFMS_DebtorJournal(typJournal, typConnection))
+        Dim lstJournalIDs As New List(Of Long)
+
+        Assert.True(New clsDistributions_DebtorJournal().GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorJournal]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim lJournalID As Long = Assert.Single(lstJournalIDs)
+        Assert.Equal(15.0, clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).Amount)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [Amount]")
+        Assert.Equal({lFeesID, lDebtorsID}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+        Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+        Assert.Equal(DBConnector.YesNoType.Yes, clsDebtorJournal.GetFMS_DebtorJournal(typJournal.ID, typConnection).IsDistributed)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CreditorJournalsAreDistributedIntoOneJournalWithTheirOwnLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+        AddParam(typConnection, "JOURNAL_TYPE", "CJNLD", 9)
+        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CJNL", eDocumentReferenceType.Creditor_Journal)
+        AddAutoNumber(typConnection, "CREDITOR_JOURNAL", "FMS_CreditorJournal", "JournalNo", "CJ")
+        Dim lStockID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
+        Dim lCreditorsID As Long = LedgerTests.AddGLAccount(typConnection, "2100")
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim typJournal As New cls_FMS_CreditorJournal With {.CreditorID = 4, .Amount = -40, .JournalDate = Today, .DueDate = Today.AddDays(30), .GLPeriodID = lPeriodID,
+            .StatusID = clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection), .ExchangeRate = 1}
+        typJournal.JournalDistributions = {New cls_FMS_CreditorJournalDist With {.GL_AccountID = lStockID, .GL_LocationID = lLocationID, .Description = "Short delivery", .Amount = -40},
+                                           New cls_FMS_CreditorJournalDist With {.GL_AccountID = lCreditorsID, .GL_LocationID = lLocationID, .Description = "Creditors", .Amount = 40}}
+        Assert.True(clsCreditorJournal.InsertFMS_CreditorJournal(typJournal, typConnection))
+        Dim lstJournalIDs As New List(Of Long)
+
+        Assert.True(New clsDistributions_CreditorJournal().GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorJournal]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim lJournalID As Long = Assert.Single(lstJournalIDs)
+        Assert.Equal(40.0, clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).Amount)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [Amount]")
+        Assert.Equal({lStockID, lCreditorsID}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+        Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsDistributed] FROM [FMS_CreditorJournal]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

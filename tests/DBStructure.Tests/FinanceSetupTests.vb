@@ -70,4 +70,41 @@ Public Class FinanceSetupTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub StandingJournalEditedInAnotherLanguageKeepsItsDates()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsStandingJNLHeader.InsertFMS_StandingJNLHeader(New cls_FMS_StandingJNLHeader With {.StandingJNLCode = "RENT", .JournalDescription = "Monthly rent", .Amount = 1200, .Active = 1}, typConnection))
+        Dim typHeader As cls_FMS_StandingJNLHeader = clsStandingJNLHeader.GetFMS_StandingJNLHeader(" WHERE [StandingJNLCode] = 'RENT'", typConnection)
+        typHeader.Amount = 1300
+        typHeader.LastUsedDate = #3/31/2026#
+        typHeader.LastUpDated = #4/2/2026#
+
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsStandingJNLHeader.GetSQL_Update_FMS_StandingJNLHeader_NonML(typHeader, typConnection)), typConnection.dbcConnector.GetErrorException()?.Message)
+
+        Dim typRead As cls_FMS_StandingJNLHeader = clsStandingJNLHeader.GetFMS_StandingJNLHeader(typHeader.ID, typConnection)
+        Assert.Equal(1300.0, typRead.Amount)
+        Assert.Equal(#3/31/2026#, typRead.LastUsedDate)
+        Assert.Equal(#4/2/2026#, typRead.LastUpDated)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StandingJournalTakesItsLinesFromADistributionOneLinePerAccount()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsStandingJNLHeader.InsertFMS_StandingJNLHeader(New cls_FMS_StandingJNLHeader With {.StandingJNLCode = "ACCR", .JournalDescription = "Accruals", .Active = 1}, typConnection))
+        Dim lHeaderID As Long = clsStandingJNLHeader.GetFMS_StandingJNLHeader(" WHERE [StandingJNLCode] = 'ACCR'", typConnection).ID
+        ' Two distribution rows on the expense account and one on accrued liabilities.
+        For Each objRow In {New With {.Account = 61, .Amount = 100D}, New With {.Account = 61, .Amount = 50D}, New With {.Account = 22, .Amount = -150D}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_DistributionDetail] ([JournalHeaderID], [GL_AccountID], [GL_LocationID], [Amount], [ExchangeRate]) VALUES (@HeaderID, @Account, 1, @Amount, 1)",
+                                                           New Hashtable From {{"@HeaderID", lHeaderID}, {"@Account", objRow.Account}, {"@Amount", objRow.Amount}}))
+        Next
+
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsStandingJNLDetail.GetSQL_SaveStandingStandingJNLDetailFromDistribution(lHeaderID, typConnection)))
+
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_StandingJNLDetail] WHERE [JournalHeaderID] = " & lHeaderID & " ORDER BY [GL_AccountID]")
+        Assert.Equal({22L, 61L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+        Assert.Equal({-150D, 150D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
