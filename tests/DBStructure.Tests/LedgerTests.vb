@@ -268,4 +268,26 @@ Public Class LedgerTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ChildCompanysAccountIsListedOnceForMappingAndTakenOffAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typMapping As New cls_ChildAccountMapping With {.CompanyChildID = 2, .ChildAccountID = 77, .ChildAccountCode = "6100", .ChildAccountDesc = "Freight"}
+
+        ' The child sends its account; sending it again with a new name renames it in place.
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsChildAccountMapping.SaveChildAccountMappingFromChild(typMapping, typConnection.dbcConnector, typConnection))
+        typMapping.ChildAccountDesc = "Freight inwards"
+        Assert.True(clsChildAccountMapping.SaveChildAccountMappingFromChild(typMapping, typConnection.dbcConnector, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Dim typRead As cls_ChildAccountMapping = clsChildAccountMapping.GetChildAccountMapping(" WHERE [CompanyChildID] = 2 AND [ChildAccountID] = 77", typConnection)
+        Assert.Equal("Freight inwards", typRead.ChildAccountDesc)
+        Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [ChildAccountMapping]").Rows)
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsChildAccountMapping.DeleteChildAccountMappingFromChild(typMapping, typConnection.dbcConnector, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+        Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [ChildAccountMapping]").Rows)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -189,8 +189,11 @@ Public Class PayablesTests
     ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22, its trade debtors account GL account 12; it sets up nothing else.</summary>
     Friend Class ClientLedger
         Implements ClientSpecificInterface.iGeneralLedger
+        ''' <summary>The GL location of the trade creditors account (none unless a test sets one).</summary>
+        Public TradeCreditorsLocationID As Long
         Public Function SetTradeCreditor_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeCreditor_GLDetails
             lGLAccountID = 22
+            lGLLocationID = TradeCreditorsLocationID
             Return True
         End Function
         Public Function SetTradeCreditors_ByCreditorGroup(lCreditorGroupID As Long, ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeCreditors_ByCreditorGroup
@@ -338,6 +341,32 @@ Public Class PayablesTests
         ' An invoice no longer in the expected status is left alone.
         Assert.False(clsCreditorInvoice.CancelInvoice(typInvoice.ID, lEnteredID, typConnection))
         Assert.Contains("clsCreditorInvoice_1", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SupplierInvoiceIsReadForPostingWithoutItsTradeCreditorsLineAndKeepsItsContainers()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger With {.TradeCreditorsLocationID = lLocationID}}, typConnection)
+        Try
+            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+            Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(AddCreditor(typConnection))
+            typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .GL_LocationID = lLocationID, .Description = "Freight", .Amount = 100},
+                                               New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 23, .GL_LocationID = lLocationID, .Description = "GST", .Amount = 10},
+                                               New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 22, .GL_LocationID = lLocationID, .Description = "Trade creditors", .Amount = -110}}
+            typInvoice.InvoiceContainers = New List(Of cls_FMS_CreditorInvoiceContainer) From {New cls_FMS_CreditorInvoiceContainer With {.ManifestID = 5, .ContainerNo = "MSCU1234567"}}
+            Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+
+            Dim typRead As New cls_FMS_CreditorInvoice
+            clsCreditorInvoiceDistribution.PopulateDistributions(typRead, clsCreditorInvoiceDistribution.GetGLDistributions(typInvoice.ID, True, typConnection), typConnection)
+
+            Assert.Equal({"Freight", "GST"}, typRead.InvoiceDistributions.Select(Function(d) d.Description).OrderBy(Function(d) d).ToArray())
+            Assert.Equal(3, clsCreditorInvoiceDistribution.GetCreditorInvoiceDistributions(typInvoice.ID, typConnection).Length)
+            Assert.Equal("MSCU1234567", Assert.Single(clsCreditorInvoiceContainer.GetCreditorInvoiceContainers_GenericList(typInvoice.ID, typConnection)).ContainerNo)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
     End Sub
 
 End Class

@@ -139,4 +139,36 @@ Public Class ReceiptTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ReceiptsWithholdingTaxAndAdjustmentsAreSavedReadBackAndTotalled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTaxID As Long = AddParam(typConnection, "WITHHOLDING_TAX", "WHT3", 3)
+        Dim lBankFeeID As Long = AddParam(typConnection, "PAYMENT_ADJUSTMENT_TYPE", "FEE", 1)
+        Dim lRoundingID As Long = AddParam(typConnection, "PAYMENT_ADJUSTMENT_TYPE", "ROUND", 2)
+        Dim lstTaxes As New List(Of cls_FMS_WithholdingTax) From {New cls_FMS_WithholdingTax With {.RefType = eWTReferenceType.Debtor_CashReceipt, .TaxID = lTaxID, .TaxRate = 3, .WTAmount = 3, .PaymentAmount = 100, .InvoiceID = 41},
+                                                                   New cls_FMS_WithholdingTax With {.RefType = eWTReferenceType.Debtor_CashReceipt, .TaxID = lTaxID, .TaxRate = 3, .WTAmount = 1.5, .PaymentAmount = 50, .InvoiceID = 42}}
+        Dim lstAdjustments As New List(Of cls_PaymentAdjustments) From {New cls_PaymentAdjustments With {.ReferenceType = ePaymentAdjustmentRefType.Debtor_CashReceipt, .AdjustmentTypeID = lBankFeeID, .Amount = 2.5},
+                                                                         New cls_PaymentAdjustments With {.ReferenceType = ePaymentAdjustmentRefType.Debtor_CashReceipt, .AdjustmentTypeID = lRoundingID, .Amount = 0.05, .Additional = DBConnector.YesNoType.Yes}}
+
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsWithholdingTax.SaveWithholdingTax(True, 9, eWTReferenceType.Debtor_CashReceipt, lstTaxes, typConnection))
+        Assert.True(clsPaymentAdjustments.SaveAdjustments(9, ePaymentAdjustmentRefType.Debtor_CashReceipt, lstAdjustments, typConnection))
+        ' Saving again replaces what the receipt held.
+        Assert.True(clsWithholdingTax.SaveWithholdingTax(True, 9, eWTReferenceType.Debtor_CashReceipt, lstTaxes, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Assert.Equal({41L, 42L}, clsWithholdingTax.GetWithholdingTax(9, eWTReferenceType.Debtor_CashReceipt, typConnection).Select(Function(t) t.InvoiceID).OrderBy(Function(i) i).ToArray())
+        Dim decTax, decPaid As Decimal
+        clsWithholdingTax.GetTotalWithholdingTax(9, eWTReferenceType.Debtor_CashReceipt, decTax, decPaid, typConnection)
+        Assert.Equal(4.5D, decTax)
+        Assert.Equal(150D, decPaid)
+        Assert.Equal(2, clsPaymentAdjustments.GetPaymentAdjustments(9, ePaymentAdjustmentRefType.Debtor_CashReceipt, typConnection).Count)
+        Dim decTotal, decAdditional, decNormal As Decimal
+        clsPaymentAdjustments.GetTotalPaymentAdjustments(9, ePaymentAdjustmentRefType.Debtor_CashReceipt, decTotal, decAdditional, decNormal, typConnection)
+        Assert.Equal(2.55D, decTotal)
+        Assert.Equal(0.05D, decAdditional)
+        Assert.Equal(2.5D, decNormal)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -106,4 +106,36 @@ Public Class TaxTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PayrollJournalEntersItsWagesInTheBASAndCancellingTakesThemOut()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typYear As cls_FMS_BAS_Year = AddBASQuarter(typConnection)
+        AddAutoNumber(typConnection, "MANUAL_BAS", "FMS_BAS_ManualEntry", "BASNo", "MB")
+        Dim lProfitAndLossID As Long = AddParam(typConnection, "ACCOUNT_TYPE", "PL", 2)
+        Dim lWagesID As Long = LedgerTests.AddGLAccount(typConnection, "6500", lProfitAndLossID)
+        Dim lBankID As Long = LedgerTests.AddGLAccount(typConnection, "1000", lProfitAndLossID)
+        Dim lCategoryID As Long = clsBASCategory.GetBASCategoryID(eBASCategories.G11, typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2]) VALUES ('PAYROLL_BAS', 'WAGES', 'Wages', @AccountID, @CategoryID)",
+                                                       New Hashtable From {{"@AccountID", lWagesID}, {"@CategoryID", lCategoryID}}))
+        Dim typJournal As New cls_FMS_JournalHeader With {.JournalNo = "GJ0007", .JournalDescription = "March payroll", .JournalDate = #3/31/2026#, .JournalReference = "", .CreatedByID = 3}
+        typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.GL_AccountID = lWagesID, .Amount = 5000, .Description = "Wages"},
+                                    New cls_FMS_JournalDetail With {.GL_AccountID = lBankID, .Amount = -5000, .Description = "Bank"}}
+        Dim excError As Exception = Nothing
+
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsPayroll_BAS.SaveManualBAS(typJournal, excError, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        ' Only the wages line has a payroll BAS category; a profit and loss account's amount enters with its sign turned.
+        Dim typEntry As cls_FMS_BAS_ManualEntry = clsManualBAS.GetFMS_BAS_ManualEntry(CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_BAS_ManualEntry]").Rows(0)(0)), typConnection)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_ManualEntry]").Rows.Count)
+        Assert.Equal("Payroll Journal No. GJ0007", typEntry.DocNo)
+        Assert.Equal(-5000.0, typEntry.GrossAmount)
+        Assert.Equal(lCategoryID, typEntry.BASCategoryID)
+        Assert.Equal(typYear.BAS_Calendar(2).ID, typEntry.BASPeriodID)
+        Assert.True(clsPayroll_BAS.CancelManualBAS(typJournal, typConnection))
+        Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_ManualEntry]").Rows)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
