@@ -9364,6 +9364,16 @@ VALUES ('grdCashReceiptAllocation', 'InvoiceNo', 'Invoice', '', 1, 100),
        ('grdCreditorPaymentLines', 'WithholdingTaxAmount', 'Withholding tax', 'N2', 7, 90),
        ('grdCreditorPaymentLines', 'PaymentReference', 'Payment reference', '', 8, 150)
 GO
+-- The files attached to an e-mailed invoice (clsInvoiceAttachment.CreateAttachment, from clsEmailLog): a warehouse invoice's lines,
+-- and a consignment invoice's consignments (a line's NumField1 its consignment); %InvoiceID% the invoice.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('frmWarehouseInvoice_FileAttachment',
+ 'SELECT [Inv].[InvoiceNo], [Line].[LineID] AS [Line], ISNULL([Line].[TextField1], '''') AS [Document], [Line].[DateField1] AS [DocumentDate], ISNULL([Line].[Notes], '''') AS [Description], [Line].[Qty] AS [Quantity], [Line].[NumField2] AS [SubTotal], [Line].[NumField3] AS [Tax], [Line].[Amount] AS [Total] FROM [FMS_InvoiceLines] AS [Line] INNER JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Line].[InvoiceHeaderID] WHERE [Line].[InvoiceHeaderID] = %InvoiceID% ORDER BY [Line].[LineID]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A warehouse invoice''s lines: %InvoiceID% the invoice.', 'Warehouse invoice attachment'),
+('frmConsignmentInvoice_ConsignmentListing',
+ 'SELECT [Inv].[InvoiceNo], ISNULL([Con].[Consignment_Number], '''') AS [ConsignmentNo], [Con].[Consignment_Date] AS [ConsignmentDate], ISNULL([Con].[CustomerReference], '''') AS [CustomerReference], ISNULL([Con].[SenderName], '''') AS [Sender], ISNULL([Con].[ReceiverName], '''') AS [Receiver], [Line].[Amount] AS [Total] FROM [FMS_InvoiceLines] AS [Line] INNER JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Line].[InvoiceHeaderID] LEFT JOIN [TMS_Consignment] AS [Con] ON [Con].[ID] = [Line].[NumField1] WHERE [Line].[InvoiceHeaderID] = %InvoiceID% ORDER BY [Line].[LineID]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A consignment invoice''s consignments: %InvoiceID% the invoice.', 'Consignment invoice attachment')
+GO
 -- The cash receipt statuses (NumField1 holds e_CashReceiptStatus): a rolled-back receipt is Corrected, its reversal Correcting.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CASH_RECEIPT_STATUS', 'ENT', 'Entered', 0), ('CASH_RECEIPT_STATUS', 'CORR', 'Corrected', 1), ('CASH_RECEIPT_STATUS', 'CRNG', 'Correcting', 2)
 GO

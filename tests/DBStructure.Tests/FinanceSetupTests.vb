@@ -107,4 +107,29 @@ Public Class FinanceSetupTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub GLYearIsSavedWithItsPeriodsAndAClosedLedgerRefusesItsDates()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lClosedID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "CLOSED", 2)
+        Dim typYear As New cls_FMS_GL_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #2/28/2026#, .NoOfPeriods = 2, .StatusID = lOpenID}
+        ' January is open; February is open but for debtors' receipts, which are closed.
+        typYear._GL_Calendar = {New cls_FMS_GL_Calendar With {.GLPeriod = "202601", .PeriodName = "January", .PeriodShortName = "Jan", .PeriodStartDate = #1/1/2026#, .PeriodEndDate = #1/31/2026#,
+                                    .PeriodStatusID = lOpenID, .DebtorsReceiptsStatusID = lOpenID, .DebtorsInvoicingStatusID = lOpenID, .CreditorsInvoicesStatusID = lOpenID, .CreditorsPaymentsStatusID = lOpenID, .CreditorStatusID = lOpenID, .DebtorStatusID = lOpenID},
+                                New cls_FMS_GL_Calendar With {.GLPeriod = "202602", .PeriodName = "February", .PeriodShortName = "Feb", .PeriodStartDate = #2/1/2026#, .PeriodEndDate = #2/28/2026#,
+                                    .PeriodStatusID = lOpenID, .DebtorsReceiptsStatusID = lClosedID, .DebtorsInvoicingStatusID = lOpenID, .CreditorsInvoicesStatusID = lOpenID, .CreditorsPaymentsStatusID = lOpenID, .CreditorStatusID = lOpenID, .DebtorStatusID = lOpenID}}
+
+        Assert.True(clsCalendar.SaveCalendar(typYear, typConnection))
+
+        Dim lYearID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_GL_Year] WHERE [Name] = '2026'").Rows(0)(0))
+        Dim typRead As cls_FMS_GL_Year = clsCalendar.GetFinancialYear(lYearID, typConnection)
+        Assert.Equal(#2/28/2026#, typRead.EndDate)
+        Assert.Equal({"202601", "202602"}, typRead._GL_Calendar.Select(Function(p) p.GLPeriod).OrderBy(Function(p) p).ToArray())
+        Assert.False(clsGL_ValidatePeriod.IsClosePeriod(#1/20/2026#, eGLPeriodStatusField.DebtorsReceiptsStatus, "cash receipt", typConnection))
+        Assert.False(clsGL_ValidatePeriod.IsClosePeriod(#2/10/2026#, eGLPeriodStatusField.DebtorsInvoicingStatus, "invoice", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsGL_ValidatePeriod.IsClosePeriod(#2/10/2026#, eGLPeriodStatusField.DebtorsReceiptsStatus, "cash receipt", typConnection))
+        Assert.Contains("clsGLValidatePeriod_2", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

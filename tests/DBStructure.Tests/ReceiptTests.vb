@@ -171,4 +171,22 @@ Public Class ReceiptTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub WarehouseInvoicesLinesAreWrittenToTheFileAttachedToItsEmail()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoiceID As Long = AddChargesInvoice(typConnection, "INV0001")
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".csv")
+
+        Assert.True(clsInvoiceAttachment.CreateAttachment(lInvoiceID, sFile, "frmWarehouseInvoice_FileAttachment", typConnection))
+
+        ' A heading and one quoted row a line.
+        Dim sLines() As String = File.ReadAllLines(sFile)
+        File.Delete(sFile)
+        Assert.Equal(4, sLines.Length)
+        Assert.StartsWith("""InvoiceNo"",""Line"",""Document""", sLines(0))
+        Assert.StartsWith("""INV0001"",", sLines(1))
+        Assert.Contains("""SC0002""", sLines(3))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
