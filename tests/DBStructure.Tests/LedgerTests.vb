@@ -290,4 +290,47 @@ Public Class LedgerTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub JournalIsExportedForTheOutsideLedgerInItsMappedAccounts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        Try
+            ' The outside ledgers known (GreenTree 1, Great Plains 2); the client keeps its journals in Great Plains, the one it names no other.
+            AddParam(typConnection, "GL_MAPPING_TYPE", "GT", 1)
+            AddParam(typConnection, "GL_MAPPING_TYPE", "GP", 2)
+            Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+            Directory.CreateDirectory(sFolder)
+            For Each kvp In New Dictionary(Of String, String) From {{"PREFIX", "GJ_"}, {"SUFFIX", ""}, {"DEFAULT_EXPORT_PATH", sFolder}, {"ICS_SALES", "Sales"}}
+                Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('JOURNAL_EXPORT', @Code, @Code, @Text)", New Hashtable From {{"@Code", kvp.Key}, {"@Text", kvp.Value}}))
+            Next
+            Dim lLocationID As Long = AddLocation(typConnection, "HO")
+            Dim lSalesID As Long = AddGLAccount(typConnection, "4000")
+            Dim lDebtorsID As Long = AddGLAccount(typConnection, "1200")
+            Dim typMapping As New cls_FMS_GLMappingHeader With {.TypeDescription = "Outside ledger"}
+            typMapping.GLMappingDetail.Add("4000", New cls_FMS_GLMappingDetail With {.GL_AccountID = lSalesID, .GL_LocationID = lLocationID, .Extrend_GL_Acct = "SALES", .Extrend_GL_Loc = "10-"})
+            typMapping.GLMappingDetail.Add("1200", New cls_FMS_GLMappingDetail With {.GL_AccountID = lDebtorsID, .GL_LocationID = lLocationID, .Extrend_GL_Acct = "DEBTORS", .Extrend_GL_Loc = "10-"})
+            Assert.True(clsGLMappingHeader.SaveGLMapping(typMapping, 0, ICS_Enums.enumFormOpeningMode.New_Mode, typConnection))
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_JournalHeader] ([JournalNo], [JournalDate], [JournalDescription], [Active]) VALUES ('J0042', '2026-03-31', 'March sales', 1)"))
+            Dim lJournalID As Long = typConnection.dbcConnector.Identity()
+            For Each objLine In {New With {.No = 1, .Account = lDebtorsID, .Amount = 250D}, New With {.No = 2, .Account = lSalesID, .Amount = -250D}}
+                Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_JournalDetail] ([JournalHeaderID], [JournalLineNo], [GL_AccountID], [GL_LocationID], [Description], [Amount]) VALUES (@JournalID, @No, @Account, @LocationID, 'March sales', @Amount)",
+                                                               New Hashtable From {{"@JournalID", lJournalID}, {"@No", objLine.No}, {"@Account", objLine.Account}, {"@LocationID", lLocationID}, {"@Amount", objLine.Amount}}))
+            Next
+
+            Assert.True(clsJournalExport.Export(lJournalID, typConnection))
+
+            ' A heading, then a line a journal line in the outside ledger's location and account.
+            Dim sLines() As String = File.ReadAllLines(sFolder & "GJ_J0042.csv").Where(Function(l) l <> "").ToArray()
+            Assert.Equal(3, sLines.Length)
+            Assert.StartsWith("Account,Date,Reference,", sLines(0))
+            Assert.StartsWith("10-DEBTORS,""31/03/2026"",", sLines(1))
+            Assert.Contains(",Debit,", sLines(1))
+            Assert.StartsWith("10-SALES,""31/03/2026"",", sLines(2))
+            Assert.Contains(",Credit,", sLines(2))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
 End Class
