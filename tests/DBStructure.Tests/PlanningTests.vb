@@ -163,4 +163,33 @@ Public Class PlanningTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ShiftPlanIsLaidBackToBackFromTheShiftStart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lFirstID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_Formula] ([Code], [ProductID]) VALUES ('F1', (SELECT [ProductID] FROM [FML_BatchCard] WHERE [ID] = @CardID))", New Hashtable From {{"@CardID", lFirstID}}))
+        Dim typSecond As cls_FML_BatchCard = clsBatchCard.GetFML_BatchCard(lFirstID, typConnection)
+        typSecond.ID = 0
+        typSecond.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = typSecond.ProductID, .StdQuantity = 100, .MixName = "Mix", ._SOHConvQty = 1}}
+        typSecond.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typSecond, Nothing, typConnection, bIsTopMostBC:=True))
+        Dim lSecondID As Long = typSecond.ID
+        ' Monday's plan has the first card at 11:00 for 2 hours and the second at 8:00 for 3.
+        For Each oPlan In {New With {.CardID = lFirstID, .Time = #1/4/2027 11:00:00 AM#, .Hours = 2}, New With {.CardID = lSecondID, .Time = #1/4/2027 8:00:00 AM#, .Hours = 3}}
+            Assert.True(clsBatchCardPlan.InsertFML_BatchCardPlan(New cls_FML_BatchCardPlan With {.BatchCardID = oPlan.CardID, .WarehouseID = 3, .WorkCentreID = lWorkCentreID, .ShiftID = lShiftID,
+                                                                                             .BatchDateTime = oPlan.Time, .ShiftStartDate = #1/4/2027 8:00:00 AM#, .DurationHours = oPlan.Hours, .Quantity = 100}, typConnection))
+        Next
+        Dim typTidy As New clsShiftPlanning
+
+        Assert.True(typTidy.TidyShiftPlan(#1/4/2027#, lWorkCentreID, lShiftID, typConnection))
+
+        ' In card order from the shift's start: the first card at 8:00, the second after it at 10:00.
+        Assert.Equal(2L, typTidy.NumberChanges)
+        Assert.Equal(#1/4/2027 8:00:00 AM#, clsBatchCardPlan.GetFML_BatchCardPlans(lFirstID, typConnection)(0).BatchDateTime)
+        Assert.Equal(#1/4/2027 10:00:00 AM#, clsBatchCardPlan.GetFML_BatchCardPlans(lSecondID, typConnection)(0).BatchDateTime)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -194,4 +194,35 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BatchCardSavesItsCompletionsAndUsedBatchesAndPutsTheRestOnOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        For Each lProductID As Long In {lPaint, lResin}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lProductID}}))
+        Next
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        ' 200 of paint expected, 60 already made; 70 of resin lot R1 used so far.
+        typCard.CompletionLines = {New cls_FML_BatchCardCompletion With {.ProductID = lPaint, .WarehouseID = 3, .EstimatedQty = 200, .ActualQty = 60, .CompletionDate = #1/6/2027 10:00:00 AM#, .SerialBatch = "B0001"}}
+        typCard.CompletionPartsUsed.Add(New cls_FML_BatchCardPartsUsed With {.ProductID = lResin, .SerialBatch = "R1", .MixName = "Mix", .UsedQty = 70, .PickedQty = 70})
+
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+
+        Assert.True(typCard.CompletionLines(0).ID > 0)
+        Dim dtCompletions As DataTable = clsBatchCardCompletion.GetBatchCardCompletions(typCard.ID, typConnection).Tables(0)
+        Assert.Equal(1, dtCompletions.Rows.Count)
+        Assert.Equal(60.0, CDbl(dtCompletions.Rows(0)("ActualQty")))
+        ' What is still to come of the paint is on order from manufacturing.
+        Assert.Equal(140D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [MFGOnOrderQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lPaint).Tables(0).Rows(0)(0)))
+        Dim typUsed As cls_FML_BatchCardPartsUsed = clsBatchCardPartsUsed.Populate_FML_BatchCardPartsUsed(clsBatchCardPartsUsed.GetFML_BatchCardPartsUsed(typCard.ID, typConnection).Tables(0).DefaultView, typConnection)
+        Assert.Equal("R1", typUsed.SerialBatch)
+        Assert.Equal(70D, typUsed.UsedQty)
+        Assert.Equal(70.0, CDbl(typConnection.dbcConnector.GetDataSet("SELECT [SOHStdQtyCompleted] FROM [FML_BatchCardLine] WHERE [BatchCardID] = " & typCard.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

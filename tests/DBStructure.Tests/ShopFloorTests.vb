@@ -54,4 +54,87 @@ Public Class ShopFloorTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>The staff grid's rows as the touch screen holds them: the staff header's and the employee's columns side by side.</summary>
+    Private Shared Function StaffGrid() As DataView
+        Dim dtStaff As New DataTable
+        For Each sColumn As String In {"ID", "BatchCardStaffID", "WarehouseID", "WorkCentreID", "ShiftID", "BatchCardID", "EmployeeID", "CreatedByID", "UpdatedByID", "Last_WorkCentreID"}
+            dtStaff.Columns.Add(sColumn, GetType(Long))
+        Next
+        For Each sColumn As String In {"ShiftStartDate", "StartDateTime", "EndDateTime", "DateCreated", "DateUpdated"}
+            dtStaff.Columns.Add(sColumn, GetType(Date))
+        Next
+        dtStaff.Columns.Add("EmployeeName", GetType(String))
+        dtStaff.Columns.Add("EmployeeNo", GetType(String))
+        Dim dtsGrid As New DataSet
+        dtsGrid.Tables.Add(dtStaff)
+        Return dtStaff.DefaultView
+    End Function
+
+    <Fact>
+    Public Sub StaffOfAWorkCentreShiftAreSavedAndTheirHoursGoOnTheShiftsBatchCard()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDay As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 6:00:00 AM#, .EndTime = #1/1/1900 2:00:00 PM#,
+                                          .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typDay, typConnection))
+        typDay.ID = typConnection.dbcConnector.Identity
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Employee] ([EmployeeNo], [Name], [Active]) VALUES ('E07', 'Kim Lee', 1)"))
+        Dim lEmployeeID As Long = typConnection.dbcConnector.Identity
+        ' Batch card 8 completed 50 on the centre during Tuesday's day shift.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WorkCentreID], [ShiftID], [CompletionDate], [ActualQty], [UOMID], [IsReversed], [ReverseCompletionID]) VALUES (8, 3, @CentreID, @ShiftID, '2027-01-05T11:00:00', 50, 0, 0, 0)",
+                                                       New Hashtable From {{"@CentreID", typCentre.ID}, {"@ShiftID", typDay.ID}}))
+        Dim dtvStaff As DataView = StaffGrid()
+        dtvStaff.Table.Rows.Add(0, 0, 3, typCentre.ID, typDay.ID, 0, lEmployeeID, 0, 0, 0, DBNull.Value, #1/5/2027 6:00:00 AM#, #1/5/2027 2:00:00 PM#, DBNull.Value, DBNull.Value, "Kim Lee", "E07")
+
+        Assert.True(clsFML_BatchCardStaff.SaveWorkCentreStaffDataView(dtvStaff, #1/5/2027#, typCentre.ID, typDay, typConnection))
+
+        Dim lstStaff As List(Of cls_FML_BatchCardStaffEmployee) = clsFML_BatchCardStaffEmployee.GetFML_BatchCardStaffEmployees(#1/5/2027 6:00:00 AM#, typCentre.ID, typDay.ID, typConnection)
+        Assert.Equal(1, lstStaff.Count)
+        Assert.Equal(lEmployeeID, lstStaff(0).EmployeeID)
+        ' The employee's eight hours go onto a time card of the one batch card completed in the shift.
+        Dim lstCards As List(Of cls_MFG_TimeCard) = clsTimeCard.GetMFG_TimeCards(" WHERE [EmployeeID] = " & lEmployeeID, typConnection)
+        Assert.Equal(1, lstCards.Count)
+        Assert.Equal(8L, lstCards(0).BatchCardID)
+        Assert.Equal(8.0, CDbl(lstCards(0).NormalHours))
+        Assert.Equal(#1/5/2027#, lstCards(0).TimeCardDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub EmployeeMovedToAnotherWorkCentreTakesTheShiftsHoursWithThem()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDay As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 6:00:00 AM#, .EndTime = #1/1/1900 2:00:00 PM#,
+                                          .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typDay, typConnection))
+        typDay.ID = typConnection.dbcConnector.Identity
+        Dim typMixing As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        Dim typFilling As New cls_MFG_WorkCentre With {.Code = "FIL1", .Description = "Filling", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typMixing, typConnection))
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typFilling, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Employee] ([EmployeeNo], [Name], [Active]) VALUES ('E07', 'Kim Lee', 1)"))
+        Dim lEmployeeID As Long = typConnection.dbcConnector.Identity
+        ' Batch card 8 was completed on the mixer and batch card 9 on the filler in Tuesday's day shift.
+        For Each oCompletion In {New With {.CardID = 8, .CentreID = typMixing.ID}, New With {.CardID = 9, .CentreID = typFilling.ID}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WorkCentreID], [ShiftID], [CompletionDate], [ActualQty], [UOMID], [IsReversed], [ReverseCompletionID]) VALUES (@CardID, 3, @CentreID, @ShiftID, '2027-01-05T11:00:00', 50, 0, 0, 0)",
+                                                           New Hashtable From {{"@CardID", oCompletion.CardID}, {"@CentreID", oCompletion.CentreID}, {"@ShiftID", typDay.ID}}))
+        Next
+        Dim dtvStaff As DataView = StaffGrid()
+        dtvStaff.Table.Rows.Add(0, 0, 3, typMixing.ID, typDay.ID, 0, lEmployeeID, 0, 0, 0, DBNull.Value, #1/5/2027 6:00:00 AM#, #1/5/2027 2:00:00 PM#, DBNull.Value, DBNull.Value, "Kim Lee", "E07")
+        Assert.True(clsFML_BatchCardStaff.SaveWorkCentreStaffDataView(dtvStaff, #1/5/2027#, typMixing.ID, typDay, typConnection))
+        ' The employee's row, read back, is moved from the mixer to the filler.
+        Dim typSaved As cls_FML_BatchCardStaffEmployee = clsFML_BatchCardStaffEmployee.GetFML_BatchCardStaffEmployees(#1/5/2027 6:00:00 AM#, typMixing.ID, typDay.ID, typConnection)(0)
+        dtvStaff.Table.Rows.Clear()
+        dtvStaff.Table.Rows.Add(typSaved.ID, typSaved.BatchCardStaffID, 3, typFilling.ID, typDay.ID, 0, lEmployeeID, 0, 0, typMixing.ID, DBNull.Value, #1/5/2027 6:00:00 AM#, #1/5/2027 2:00:00 PM#, DBNull.Value, DBNull.Value, "Kim Lee", "E07")
+
+        Assert.True(clsFML_BatchCardStaff.SaveEmployeeStaffDataView(dtvStaff, #1/5/2027#, lEmployeeID, typDay, typConnection))
+
+        ' The mixer's batch card loses the hours and the filler's gets them.
+        Dim lstCards As List(Of cls_MFG_TimeCard) = clsTimeCard.GetMFG_TimeCards(" WHERE [EmployeeID] = " & lEmployeeID, typConnection)
+        Assert.Equal({9L}, lstCards.Select(Function(c) c.BatchCardID).ToArray)
+        Assert.Equal(8.0, CDbl(lstCards(0).NormalHours))
+        Assert.Empty(clsFML_BatchCardStaffEmployee.GetFML_BatchCardStaffEmployees(#1/5/2027 6:00:00 AM#, typMixing.ID, typDay.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

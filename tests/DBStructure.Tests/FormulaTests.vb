@@ -1,0 +1,87 @@
+Imports DBConnector
+
+''' <summary>Formulas at work: their wastage, the stock their products need, their work centres and costs, on the stand-in database.</summary>
+Public Class FormulaTests
+
+    ''' <summary>The KG unit of measure, made once a database; returns its ID.</summary>
+    Private Shared Function Kilogram(typConnection As clsConnectionVars) As Long
+        Dim dtUnit As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Param] WHERE [Param] = 'UNIT_OF_MEASURE' AND [Code] = 'KG'").Tables(0)
+        If dtUnit.Rows.Count > 0 Then Return CLng(dtUnit.Rows(0)(0))
+        Return TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "KG", 0)
+    End Function
+
+    ''' <summary>Inserts a product with the given code, stocked in kilograms, and returns its ID.</summary>
+    Private Shared Function SeedProduct(typConnection As clsConnectionVars, sCode As String) As Long
+        Dim lKG As Long = Kilogram(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES (@Code, @Code, @KG)", New Hashtable From {{"@Code", sCode}, {"@KG", lKG}}))
+        Dim lProductID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([PrincipalID], [ProductID], [UOMID], [ConversionQty]) VALUES (-1, @ProductID, @KG, 1)", New Hashtable From {{"@ProductID", lProductID}, {"@KG", lKG}}))
+        Return lProductID
+    End Function
+
+    ''' <summary>
+    ''' Saves formula PAINT for 100 of product lFinished: one mix of 60 resin (line 2) and 40 solvent (line 3), with
+    ''' dWastage per cent wastage on the resin. Returns the saved formula.
+    ''' </summary>
+    Private Shared Function SavePaintFormula(typConnection As clsConnectionVars, lFinished As Long, lResin As Long, lSolvent As Long, dWastage As Decimal) As cls_FML_Formula
+        Dim lKG As Long = Kilogram(typConnection)
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .MixHeading = YesNoType.Yes, .MixName = "Mix"})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lResin, .Quantity = 60, .UOMID = lKG})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 3, .ParentID = 1, .SortingPosition = 3, .ProductID = lSolvent, .Quantity = 40, .UOMID = lKG})
+        typFormula.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lFinished, .IsDefault = 1})
+        typFormula.FormulaWastage.Add(New cls_FML_Wastage With {.FormulaLineID = 2, .FinishedProductID = lFinished, .ProductID = lResin, .Wastage = dWastage})
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+        Return typFormula
+    End Function
+
+    <Fact>
+    Public Sub WastageIsSavedAgainstTheFormulaLineAsSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Dim lSolvent As Long = SeedProduct(typConnection, "SOLVENT")
+
+        Dim typFormula As cls_FML_Formula = SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 5D)
+
+        Dim typWastage As cls_FML_Wastage = clsFML_Wastage.GetFML_Wastage(typFormula.ID, lPaint, lResin, typConnection)
+        Assert.Equal(5D, typWastage.Wastage)
+        ' The wastage points at the resin line's new ID.
+        Assert.Equal(typFormula.FormulaLines(1).ID, typWastage.FormulaLineID)
+        Dim dtvLines As DataView = clsFML_Wastage.GetFML_WastageLinesForFormula(typFormula.ID, typConnection)
+        Assert.Equal(1, dtvLines.Count)
+        Assert.Equal(0L, clsFML_Wastage.GetFML_Wastage(typFormula.ID, lPaint, lSolvent, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StockRequiredForAnOrderAddsWastageAndSetsItAgainstStock()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Dim lSolvent As Long = SeedProduct(typConnection, "SOLVENT")
+        Dim typFormula As cls_FML_Formula = SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 5D)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 100)", New Hashtable From {{"@ProductID", lResin}}))
+        ' The products asked for, as the stock required screen lists them: 200 kg of paint.
+        Dim dtSearch As New DataTable
+        For Each sColumn As String In {"ProductID", "ParamUOMID", "FormulaID"}
+            dtSearch.Columns.Add(sColumn, GetType(Long))
+        Next
+        dtSearch.Columns.Add("RequiredQty", GetType(Decimal))
+        dtSearch.Columns.Add("ProductCode", GetType(String))
+        dtSearch.Columns.Add("ProductDesc", GetType(String))
+        dtSearch.Rows.Add(lPaint, Kilogram(typConnection), typFormula.ID, 200D, "PAINT", "PAINT")
+
+        Dim dtvNeeded As DataView = New clsFMLStockRequired().GetRequiredStock(3, #1/5/2027#, dtSearch.DefaultView, False, False, typConnection)
+
+        ' 120 of resin and 5% over it, against the 100 in stock; 80 of solvent, none in stock.
+        Assert.Equal({"RESIN", "SOLVENT"}, dtvNeeded.Cast(Of DataRowView).Select(Function(r) r("ProductCode").ToString).ToArray)
+        Assert.Equal({126D, 80D}, dtvNeeded.Cast(Of DataRowView).Select(Function(r) CDec(r("NeededQty"))).ToArray)
+        Assert.Equal({-26D, -80D}, dtvNeeded.Cast(Of DataRowView).Select(Function(r) CDec(r("Balance"))).ToArray)
+        ' One unit of paint, from the product's own formula.
+        Dim dtvOne As DataView = New clsFMLStockRequired().GetProductRequiredStock(3, lPaint, typConnection)
+        Assert.Equal({0.63D, 0.4D}, dtvOne.Cast(Of DataRowView).Select(Function(r) CDec(r("NeededQty"))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
