@@ -26,9 +26,9 @@ Public Class clsFormsReportFormat
         Dim typFormsReportFormat As cls_FormsReportFormat = New cls_FormsReportFormat
 
         Try
-            ' When the dataset is empty, the error is reported and a blank object is returned.
+            ' A failed query is reported; an empty one gives a blank object.
             Dim tfeIsEmpty As TrueFalseErrorType = _typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-            If tfeIsEmpty = TrueFalseErrorType.True Then
+            If tfeIsEmpty = TrueFalseErrorType.Error Then
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             ElseIf tfeIsEmpty = TrueFalseErrorType.False Then
                 ' A row index past the end throws, which is caught here, and a blank object is

@@ -84,4 +84,56 @@ Public Class FormulaTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub FormulaWorkCentresKeepOneDefaultAndAreCopiedToANewVersion()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim typFormula As cls_FML_Formula = SavePaintFormula(typConnection, lPaint, SeedProduct(typConnection, "RESIN"), SeedProduct(typConnection, "SOLVENT"), 0D)
+        Dim typMixer As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixer", .NoShifts = 1, .HoursDay = 8}
+        Dim typTank As New cls_MFG_WorkCentre With {.Code = "TANK", .Description = "Big tank", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typMixer, typConnection))
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typTank, typConnection))
+
+        ' The tank is made the default after the mixer: the mixer is no longer the default.
+        Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(New cls_FML_FMWorkCentre With {.FormulaID = typFormula.ID, .WorkCentreID = typMixer.ID, .MaxQuantity = 500, .IsDefault = YesNoType.Yes}, typConnection))
+        Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(New cls_FML_FMWorkCentre With {.FormulaID = typFormula.ID, .WorkCentreID = typTank.ID, .MaxQuantity = 2000, .IsDefault = YesNoType.Yes}, typConnection))
+
+        Dim typDefault As cls_FML_FMWorkCentre = clsFMWorkCentre.GetFML_FMWorkCentre(clsFMWorkCentre.GetFMWorkCentreID(typFormula.ID, typConnection), typConnection, True)
+        Assert.Equal("TANK", typDefault._WorkCentre.Code)
+        Assert.Equal(2000.0, typDefault.MaxQuantity)
+        Assert.Equal(YesNoType.No, clsFMWorkCentre.GetFML_FMWorkCentre(typFormula.ID, typMixer.ID, typConnection).IsDefault)
+        Assert.True(clsFMWorkCentre.IsExistFMWorkCentre(typMixer.ID, typFormula.ID, typConnection))
+        Assert.Equal({"TANK"}, clsFMWorkCentre.GetFMWorkCentreLevels(typFormula.ID, typConnection).Select(Function(w) w._WorkCentre.Code).ToArray)
+        ' A new version of the formula takes both work centres.
+        Assert.True(clsFMWorkCentre.CopyFMWorkCentres(typFormula.ID, typFormula.ID + 100, typConnection))
+        Assert.Equal(2, clsFMWorkCentre.GetAllFMWorkCentres(typFormula.ID + 100, typConnection).Count)
+        ' The lookup by the work centre's code, for this formula.
+        Dim lFoundID As Long, sDescription As String = ""
+        Assert.True(New clsFMWorkCentre().GetDetails(lFoundID, "MIX1", sDescription, CStr(typFormula.ID), "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal("Mixer", sDescription)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FormulaCostsAreSavedWithTheFormulaAndListedWithTheirCodes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLabour As Long = TestDatabase.AddParam(typConnection, "PRODUCT_COST", "LABOUR", 0)
+        Dim lFreight As Long = TestDatabase.AddParam(typConnection, "PRODUCT_COST", "FREIGHT", 0, iFlagField1:=1)
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        typFormula.FormulaCosts.Add(New cls_FML_FormulaCost With {.CostID = lLabour, .CostValue = 12.5, .ParentProductID = lPaint})
+        typFormula.FormulaCosts.Add(New cls_FML_FormulaCost With {.CostID = lFreight, .CostValue = 3, .ParentProductID = lPaint})
+
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+
+        Dim dtvCosts As DataView = clsFormulaCost.GetFormulaCosts(typFormula.ID, typConnection)
+        dtvCosts.Sort = "CostCode"
+        Assert.Equal({"FREIGHT", "LABOUR"}, dtvCosts.Cast(Of DataRowView).Select(Function(r) r("CostCode").ToString).ToArray)
+        Assert.Equal(1, CInt(dtvCosts(0)("IsFreight")))
+        Dim typLabour As cls_FML_FormulaCost = clsFormulaCost.GetFML_FormulaCost(" WHERE [CostID] = " & lLabour, typConnection)
+        Assert.Equal(typFormula.ID, typLabour.FormulaID)
+        Assert.Equal(12.5, CDbl(typLabour.CostValue))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -180,4 +180,35 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SavedJobKeepsItsUsedPartsAndVariancesAndReplacesThemOnTheNextSave()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim lSteelTube As Long = SeedProduct(typConnection, "STEELTUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        ' 4 tubes of lot T1 picked and used; the tube is swapped for the steel one on 4 of them.
+        typJob.CompletionPartsUsed.Add(New cls_MFG_JobPartsUsed With {.ProductID = lTube, .SerialBatch = "T1", .PickedQty = 4, .UsedQty = 4})
+        typJob.VarianceLines = {New cls_MFG_JobVariance With {.ProductID = lTube, .NewProductID = lSteelTube, .Quantity = 4, .NewQuantity = 4, .DateChanged = #3/2/2027#}}
+        Dim clsJob As New clsMFGJob(typConnection)
+
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+
+        Dim dtUsed As DataTable = New clsMFGJobPartsUsed(typConnection).GetJobPartsUsed(typJob.ID).Tables(0)
+        Assert.Equal(1, dtUsed.Rows.Count)
+        Assert.Equal("T1", dtUsed.Rows(0)("SerialBatch").ToString)
+        Dim clsVariance As New clsMFGJobVariance(typConnection)
+        Dim typRead As New cls_MFG_Job With {.ID = typJob.ID}
+        clsVariance.PopulateVarianceLines(typRead)
+        Assert.Equal(1, typRead.VarianceLines.Length)
+        Assert.Equal(lSteelTube, typRead.VarianceLines(0).NewProductID)
+        ' Saved again with the variance now on 2 tubes: the old line goes.
+        typJob.VarianceLines(0).Quantity = 2
+        typJob.VarianceLines(0).NewQuantity = 2
+        Assert.True(clsVariance.SaveVariances(typJob))
+        Assert.Equal({2.0}, clsVariance.GetMFG_JobVariances(typJob.ID).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("Quantity"))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
