@@ -293,8 +293,8 @@ Public Class clsUniqueFieldWarnings
 
       ' Stock orders in Cancelled or Exception status never count as duplicates.
       Dim clsTempStockOrder As cls_StockOrder = clsStockOrder.GetStockOrder("WHERE " & sSearchField & " = " & _sFieldValue & _
-                                                                                  " AND  StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Cancelled, _typConnection, ManageParameters.ReturnTypes.Code) & _
-                                                                                  " AND StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Exception, _typConnection, ManageParameters.ReturnTypes.Code) & _
+                                                                                  " AND  StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Cancelled, _typConnection, ManageParameters.ReturnTypes.ID) & _
+                                                                                  " AND StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Exception, _typConnection, ManageParameters.ReturnTypes.ID) & _
                                                                                   sPerCustomerCheck & _sFromUpdateCheck & sIDCheck, _typConnection, False)
 
       If clsTempStockOrder.ID <> 0 Then
@@ -350,7 +350,7 @@ Public Class clsUniqueFieldWarnings
   Private Shared Function CheckForWarning(lWarningTypeID As Long) As Boolean
     Dim bPerform As Boolean = True
     Try
-      Dim sWarningType As String = clsParamVar.GetClass(_typConnection, "UNIQUE_FIELD_WARNINGS", ManageParameters.ReturnTypes.Code, lWarningTypeID, False).Code
+      Dim sWarningType As String = clsParamVar.GetClass(_typConnection, "UNIQUE_FIELD_WARNINGS", ManageParameters.ReturnTypes.ID, lWarningTypeID, False).Code
 
       ' A type of 0 and the NO_WARNING code both mean the check is switched off. The result is
       ' then NoWarning, and the caller stops before the mandatory and duplicate checks.
@@ -387,7 +387,7 @@ Public Class clsUniqueFieldWarnings
 
   Private Shared Sub DuplicateFound(lWarningTypeID As Long)
     Try
-      Dim sWarningCode As String = clsParamVar.GetClass(_typConnection, "UNIQUE_FIELD_WARNINGS", ManageParameters.ReturnTypes.Code, lWarningTypeID, False).Code
+      Dim sWarningCode As String = clsParamVar.GetClass(_typConnection, "UNIQUE_FIELD_WARNINGS", ManageParameters.ReturnTypes.ID, lWarningTypeID, False).Code
 
       ' Any code other than WARNING or WARN_AND_STOP leaves the result unchanged, even though a
       ' duplicate was found.
