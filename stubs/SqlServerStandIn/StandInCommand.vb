@@ -1,5 +1,5 @@
 ' Stands in for System.Data.SqlClient.SqlCommand: runs a T-SQL batch on SQLite, statement by statement
-' (DECLARE, SET @v = ..., INSERT, SELECT ..., IF ... ELSE ...), with the T-SQL variables handed to SQLite
+' (DECLARE, SET @v = ..., INSERT, SELECT ..., IF ... ELSE ..., WHILE, cursors), with the T-SQL variables handed to SQLite
 ' as parameters, and SQLite answering each IF's condition; the rows of each SELECT are a table of the result. EXEC of a procedure of the database runs its
 ' body (TSqlRoutines) in the batch, and CallFunction runs a scalar function's body for TSQL_CALL.
 
@@ -11,6 +11,14 @@ Public Class StandInCommand
     ' A function's body, run by TSQL_CALL, has the shared database and no connection object.
     Private _dbDirect As StandInDatabase
     Private ReadOnly _prmParameters As New StandInParameterCollection
+    ''' <summary>The batch's cursors by name: each its SELECT, and from OPEN its rows and the next row's number.</summary>
+    Private ReadOnly _dicCursors As New Dictionary(Of String, StandInCursor)(StringComparer.OrdinalIgnoreCase)
+
+    Private Class StandInCursor
+        Public Sql As String
+        Public Rows As List(Of Object())
+        Public NextRow As Integer
+    End Class
 
     Public Overrides Property CommandText As String = ""
     Public Overrides Property CommandTimeout As Integer = 30
@@ -151,10 +159,11 @@ Public Class StandInCommand
                         dicVariables(kv.Key) = If(oValue, DBNull.Value)
                     Next
                 Case StatementKind.Sql
+                    Dim asProbe As String() = ProbeTypes(st, dicVariables)
                     Using cmd = NewSqliteCommand(st.Sql, dicVariables)
                         Using rdr = cmd.ExecuteReader()
                             If rdr.FieldCount > 0 Then
-                                ds.Tables.Add(ReadTable(rdr, "Table" & If(ds.Tables.Count = 0, "", ds.Tables.Count.ToString())))
+                                ds.Tables.Add(ReadTable(rdr, "Table" & If(ds.Tables.Count = 0, "", ds.Tables.Count.ToString()), ColumnTypes(st, asProbe, rdr.FieldCount)))
                             ElseIf rdr.RecordsAffected >= 0 Then
                                 iAffected = Math.Max(iAffected, 0) + rdr.RecordsAffected
                             End If
@@ -167,6 +176,17 @@ Public Class StandInCommand
                         oHolds = cmd.ExecuteScalar()
                     End Using
                     If RunStatements(If(Convert.ToInt64(oHolds) = 1, st.ThenPart, st.ElsePart), ds, dicVariables, iAffected, oReturn) Then Return True
+                Case StatementKind.While
+                    Do
+                        Dim oHolds As Object
+                        Using cmd = NewSqliteCommand(st.Sql, dicVariables)
+                            oHolds = cmd.ExecuteScalar()
+                        End Using
+                        If Convert.ToInt64(oHolds) <> 1 Then Exit Do
+                        If RunStatements(st.ThenPart, ds, dicVariables, iAffected, oReturn) Then Return True
+                    Loop
+                Case StatementKind.Cursor
+                    RunCursor(st, dicVariables)
                 Case StatementKind.SelectVariables
                     ' Every row is read, so that each sets the variables in turn.
                     Using cmd = NewSqliteCommand(st.Sql, dicVariables)
@@ -212,6 +232,49 @@ Public Class StandInCommand
         Next
         Return False
     End Function
+
+    ''' <summary>
+    ''' A cursor's statement: DECLARE keeps its SELECT; OPEN reads its rows with the variables as they are then; FETCH
+    ''' sets the INTO variables from the next row and @@FETCH_STATUS to 0, or to -1 past the last; CLOSE and
+    ''' DEALLOCATE let it go.
+    ''' </summary>
+    Private Sub RunCursor(st As TSqlStatement, dicVariables As Dictionary(Of String, Object))
+        If st.Routine = "DECLARE" Then
+            _dicCursors(st.Cursor) = New StandInCursor With {.Sql = st.Sql}
+            Exit Sub
+        End If
+        Dim cur As StandInCursor = Nothing
+        If Not _dicCursors.TryGetValue(st.Cursor, cur) Then Throw New InvalidOperationException("A cursor with the name '" & st.Cursor & "' does not exist.")
+        Select Case st.Routine
+            Case "OPEN"
+                cur.Rows = New List(Of Object())
+                cur.NextRow = 0
+                Using cmd = NewSqliteCommand(cur.Sql, dicVariables)
+                    Using rdr = cmd.ExecuteReader()
+                        While rdr.Read()
+                            Dim aoRow(rdr.FieldCount - 1) As Object
+                            rdr.GetValues(aoRow)
+                            cur.Rows.Add(aoRow)
+                        End While
+                    End Using
+                End Using
+            Case "FETCH"
+                If cur.Rows Is Nothing Then Throw New InvalidOperationException("The cursor is not open.")
+                If cur.NextRow < cur.Rows.Count Then
+                    For k As Integer = 0 To st.Variables.Count - 1
+                        dicVariables(st.Variables(k).Key) = cur.Rows(cur.NextRow)(k)
+                    Next
+                    cur.NextRow += 1
+                    dicVariables(TSqlBatch.FetchStatus) = 0L
+                Else
+                    dicVariables(TSqlBatch.FetchStatus) = -1L
+                End If
+            Case "CLOSE"
+                cur.Rows = Nothing
+            Case "DEALLOCATE"
+                _dicCursors.Remove(st.Cursor)
+        End Select
+    End Sub
 
     Private Shared Function FindRoutine(db As StandInDatabase, sName As String) As TSqlRoutine
         Dim sDefinition As String = db.RoutineDefinition(sName)
@@ -292,11 +355,85 @@ Public Class StandInCommand
         Return New TSqlConvert().Invoke({rtn.ReturnType, RunFunction(db, rtn, aoArguments, New DataSet)})
     End Function
 
-    Private Shared Function ReadTable(rdr As SqliteDataReader, sName As String) As DataTable
+    ''' <summary>The declared types of the columns of the statement's TypeProbe, as SQLite names them; Nothing without one.</summary>
+    Private Function ProbeTypes(st As TSqlStatement, dicVariables As Dictionary(Of String, Object)) As String()
+        If st.TypeProbe Is Nothing Then Return Nothing
+        Using cmd = NewSqliteCommand(st.TypeProbe, dicVariables)
+            Using rdr = cmd.ExecuteReader()
+                Dim asTypes(rdr.FieldCount - 1) As String
+                For k As Integer = 0 To rdr.FieldCount - 1
+                    asTypes(k) = rdr.GetDataTypeName(k)
+                Next
+                Return asTypes
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The type that SQL Server gives each of the iCount result columns where SQLite gives none (TSqlStatement.ColumnTypes),
+    ''' else Nothing: the items before a star take the first columns, those after it the last.
+    ''' </summary>
+    Private Function ColumnTypes(st As TSqlStatement, asProbe As String(), iCount As Integer) As Type()
+        Dim atyp(iCount - 1) As Type
+        If st.ColumnTypes Is Nothing Then Return atyp
+        Dim lst = st.ColumnTypes
+        Dim iFirstStar As Integer = lst.IndexOf("*")
+        Dim iLastStar As Integer = lst.LastIndexOf("*")
+        If iFirstStar < 0 AndAlso lst.Count <> iCount Then Return atyp
+        For k As Integer = 0 To lst.Count - 1
+            Dim iColumn As Integer = k
+            If iFirstStar >= 0 AndAlso k > iLastStar Then iColumn = iCount - (lst.Count - k)
+            If (iFirstStar >= 0 AndAlso k >= iFirstStar AndAlso k <= iLastStar) OrElse iColumn < 0 OrElse iColumn >= iCount OrElse lst(k) Is Nothing Then Continue For
+            Dim sType As String = lst(k)
+            If sType.StartsWith("@probe ") Then
+                sType = asProbe(CInt(sType.Substring(7)))
+            ElseIf sType.StartsWith("@function ") Then
+                Dim sDefinition As String = Database.RoutineDefinition(sType.Substring(10))
+                Dim rtn = If(sDefinition Is Nothing, Nothing, TSqlRoutines.ReadRoutine(sDefinition))
+                sType = If(rtn Is Nothing OrElse rtn.IsProcedure OrElse rtn.IsTableFunction, Nothing, rtn.ReturnType)
+            End If
+            atyp(iColumn) = ClrType(sType)
+        Next
+        Return atyp
+    End Function
+
+    ''' <summary>The .NET type of a T-SQL type's values, as the provider gives a table's column of that type; Nothing for others.</summary>
+    Private Shared Function ClrType(sType As String) As Type
+        If sType Is Nothing Then Return Nothing
+        Dim sName As String = sType.Split("("c)(0).Replace("[", "").Replace("]", "").Trim().ToUpperInvariant()
+        Select Case sName
+            Case "DATETIME", "DATETIME2", "SMALLDATETIME", "DATE" : Return GetType(DateTime)
+            Case "INT" : Return GetType(Integer)
+            Case "BIGINT", "INTEGER" : Return GetType(Long)
+            Case "SMALLINT" : Return GetType(Short)
+            Case "TINYINT" : Return GetType(Byte)
+            Case "BIT" : Return GetType(Boolean)
+            Case "DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY" : Return GetType(Decimal)
+            Case "FLOAT" : Return GetType(Double)
+            Case "REAL" : Return GetType(Single)
+            Case "CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT" : Return GetType(String)
+            Case Else : Return Nothing
+        End Select
+    End Function
+
+    ''' <summary>A SQLite value as a value of the type (ClrType), as SQL Server gives it.</summary>
+    Private Shared Function ToClrValue(oValue As Object, typ As Type) As Object
+        If TSqlDates.IsNull(oValue) Then Return DBNull.Value
+        If typ Is GetType(DateTime) Then Return TSqlDates.ToDate(oValue)
+        If typ Is GetType(String) Then Return Convert.ToString(oValue, Globalization.CultureInfo.InvariantCulture)
+        If typ Is GetType(Boolean) Then
+            If TypeOf oValue Is String Then Return CStr(oValue).Trim().Equals("true", StringComparison.OrdinalIgnoreCase) OrElse (IsNumeric(oValue) AndAlso Val(oValue) <> 0)
+            Return Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture) <> 0
+        End If
+        If TypeOf oValue Is Double AndAlso (typ Is GetType(Integer) OrElse typ Is GetType(Long) OrElse typ Is GetType(Short) OrElse typ Is GetType(Byte)) Then oValue = Math.Truncate(CDbl(oValue))
+        Return Convert.ChangeType(oValue, typ, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Private Shared Function ReadTable(rdr As SqliteDataReader, sName As String, atypColumns As Type()) As DataTable
         Dim tbl As New DataTable(sName)
         Dim bRow As Boolean = rdr.Read()
         For i As Integer = 0 To rdr.FieldCount - 1
-            Dim typ As Type = rdr.GetFieldType(i)
+            Dim typ As Type = If(atypColumns(i), rdr.GetFieldType(i))
             If typ Is Nothing OrElse typ Is GetType(DBNull) Then typ = GetType(Object)
             Dim sColumn As String = rdr.GetName(i)
             Dim sUnique As String = sColumn
@@ -310,6 +447,9 @@ Public Class StandInCommand
         While bRow
             Dim aoValues(rdr.FieldCount - 1) As Object
             rdr.GetValues(aoValues)
+            For i As Integer = 0 To aoValues.Length - 1
+                If atypColumns(i) IsNot Nothing Then aoValues(i) = ToClrValue(aoValues(i), atypColumns(i))
+            Next
             tbl.Rows.Add(aoValues)
             bRow = rdr.Read()
         End While

@@ -275,6 +275,8 @@ Public Class StandInTests
         Dim dtbPlanning As DataTable = dbc.GetDataTable("SELECT [ID], [StatusID], [LocationReferenceTypeID], [LocationReferenceID], [InProposedFlag], [OutActualFlag] FROM [TMS_ConsignmentPlanning] ORDER BY [ID]")
         Assert.Equal(String.Join("|", lPlanningID, lCompletedID, 0, 0, 0, 1) & ";" & String.Join("|", lPlanningID + 1, lProposedID, lDepotLocationID, 4, 1, 0), Rows(dtbPlanning))
         Assert.Equal(String.Join("|", lPlanningID, lPlanningID + 1, lPickedUpID), Rows(dbc.GetDataTable("SELECT [PrevPlanningID], [NextPlanningID], [LineStatusID] FROM [TMS_ManifestLine]")))
+        ' UPDATE TMS_Consignment SET ... FROM TMS_ManifestLine AS MTRK INNER JOIN TMS_Consignment ...: the pickup is dated, the status of a consignment not delivered direct stays.
+        Assert.Equal("1|0", Rows(dbc.GetDataTable("SELECT CASE WHEN [ActualPickupDate] IS NULL THEN 0 ELSE 1 END, [PhysicalStatusID] FROM [TMS_Consignment]")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -301,6 +303,76 @@ Public Class StandInTests
         ' The line's next planning row goes; its previous one is open again; the other stays as it was.
         Assert.Equal(lPlanningIDs(0) & "|0;" & lPlanningIDs(2) & "|0", Rows(dbc.GetDataTable("SELECT [ID], [OutActualFlag] FROM [TMS_ConsignmentPlanning] ORDER BY [ID]")))
         Assert.Equal("", Rows(dbc.GetDataTable("SELECT [ID] FROM [TMS_ManifestLine]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StocktakeLinesAreNumberedInTurnByACursor()
+        ' DECLARE Csr CURSOR FOR SELECT ... OPEN Csr FETCH NEXT FROM Csr INTO @LineID WHILE @@FETCH_STATUS = 0 BEGIN ... END CLOSE Csr DEALLOCATE Csr
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim sLine As String = "INSERT INTO [StocktakeLine] ([StocktakeID], [PageNo], [LineNo]) VALUES (@StocktakeID, @PageNo, 0)"
+        For Each aiLine In {New Integer() {4, 1}, New Integer() {5, 1}, New Integer() {4, 2}, New Integer() {4, 1}}
+            Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", aiLine(0)}, {"@PageNo", aiLine(1)}}))
+        Next
+        Dim sLines As String = "SELECT [LineNo] FROM [StocktakeLine] WHERE [StocktakeID] = 4 ORDER BY [ID]"
+
+        Assert.True(dbc.ExecTransaction(clsStocktake.GetSQL_UpdateLineNo(4, False, typConnection)))
+        Assert.Equal("1;2;3", Rows(dbc.GetDataTable(sLines)))
+        Assert.Equal("0", Rows(dbc.GetDataTable("SELECT [LineNo] FROM [StocktakeLine] WHERE [StocktakeID] = 5")))
+
+        ' Finished products added later (page 999) are numbered on from the last line.
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", 4}, {"@PageNo", 999}}))
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", 4}, {"@PageNo", 999}}))
+        Assert.True(dbc.ExecTransaction(clsStocktake.GetSQL_UpdateLineNo(4, True, typConnection)))
+        Assert.Equal("1;2;3;4;5", Rows(dbc.GetDataTable(sLines)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorJournalDistributionLinesAreReadWithTheirAccounts()
+        ' GetSQL_FMS_DebtorJournalDist hands its values to GetGLDistributions as parameters.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_GL_Account] ([GL_AccountNo]) VALUES ('4-1000')"))
+        Dim lAccountID As Long = dbc.Identity
+        Dim sLine As String = "INSERT INTO [FMS_DebtorJournalDist] ([DebtorJournalID], [GL_AccountID], [Description], [Amount]) VALUES (@JournalID, @AccountID, @Description, @Amount)"
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@JournalID", 8}, {"@AccountID", lAccountID}, {"@Description", "Freight"}, {"@Amount", 40D}}))
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@JournalID", 9}, {"@AccountID", lAccountID}, {"@Description", "Other journal"}, {"@Amount", 5D}}))
+
+        Dim dtvLines As DataView = clsDebtorJournalDistribution.GetGLDistributions(New cls_FMS_DebtorJournal With {.ID = 8}, False, Nothing, typConnection)
+
+        Assert.Equal("Freight|40|4-1000", String.Join(";", dtvLines.Cast(Of DataRowView)().Select(Function(r) r("Description") & "|" & CInt(r("Amount")) & "|" & r("GL_AcctNo"))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceWhoseConsignmentsHaveNoProofOfDeliveryGetsNoAttachments()
+        ' ... AND (datalength(CNH.PODImageFilename) > 0 OR PODID > 0): an empty or missing file name counts as none.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [PODImageFilename]) VALUES ('CN000001', 12, ''), ('CN000002', 12, NULL)"))
+
+        Dim lstAttachments As List(Of Net.Mail.Attachment) = clsEmail_ConsignmentPOD.GetPODInvoiceAttachments(12, Path.GetTempPath(), New List(Of Net.Mail.Attachment), typConnection, 0)
+
+        Assert.Empty(lstAttachments)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StringAggJoinsEachGroupsValuesInItsWithinGroupOrder()
+        ' STRING_AGG(x, sep) WITHIN GROUP (ORDER BY ...), as manufacturing's FML_MasterBatchGetSubBatches (db/schema.sql) sends it.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddParam(typConnection, "GRADE", "B", 1)
+        AddParam(typConnection, "GRADE", "A", 1)
+        AddParam(typConnection, "GRADE", "C", 2)
+        AddParam(typConnection, "SIZE", "S", 1)
+
+        Dim dtbGroups As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [Param], STRING_AGG(CAST([Code] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [NumField1] DESC, [Code]) AS [Codes], " &
+                                                                             "ISNULL(STRING_AGG([Description], '-'), '') AS [Any] FROM [Param] WHERE [Param] IN ('GRADE', 'SIZE') GROUP BY [Param] ORDER BY [Param]")
+
+        Assert.Equal("GRADE|C,A,B;SIZE|S", Rows(dtbGroups.DefaultView.ToTable(False, "Param", "Codes")))
+        Assert.Equal(3, dtbGroups.Rows(0)("Any").ToString().Split("-"c).Length)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
