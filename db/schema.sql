@@ -10245,22 +10245,10 @@ BEGIN
         SELECT [C].[ID], [S].[Depth] + 1
         FROM [FML_BatchCard] [C]
         INNER JOIN [SubBatches] [S] ON [C].[ParentBatchCardID] = [S].[ID] AND [C].[ID] <> [S].[ID]
-    ),
-    [Numbered] ([ID], [Depth], [N]) AS (
-        SELECT [ID], [Depth], ROW_NUMBER() OVER (ORDER BY [Depth] DESC, [ID])
-        FROM [SubBatches]
-    ),
-    [Joined] ([N], [IDs], [Depths]) AS (
-        SELECT [N], CAST([ID] AS NVARCHAR(MAX)), CAST([Depth] AS NVARCHAR(MAX))
-        FROM [Numbered]
-        WHERE [N] = 1
-        UNION ALL
-        SELECT [X].[N], [J].[IDs] + ',' + CAST([X].[ID] AS NVARCHAR(MAX)), [J].[Depths] + ',' + CAST([X].[Depth] AS NVARCHAR(MAX))
-        FROM [Joined] [J]
-        INNER JOIN [Numbered] [X] ON [X].[N] = [J].[N] + 1
     )
-    SELECT ISNULL((SELECT TOP 1 [IDs] FROM [Joined] ORDER BY [N] DESC), '') AS [BatchCardIDs],
-           ISNULL((SELECT TOP 1 [Depths] FROM [Joined] ORDER BY [N] DESC), '') AS [Depths]
+    SELECT ISNULL(STRING_AGG(CAST([ID] AS NVARCHAR(MAX)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [BatchCardIDs],
+           ISNULL(STRING_AGG(CAST([Depth] AS NVARCHAR(MAX)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [Depths]
+    FROM [SubBatches]
 END
 GO
 -- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost

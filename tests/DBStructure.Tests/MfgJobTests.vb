@@ -122,14 +122,28 @@ Public Class MfgJobTests
         Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        ' The job is made from the frame's bill of materials and its routing.
+        Dim typBOM As New cls_MFG_BOM With {.Name = "FRAME", .ProductID = lFrame, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lFrame, .Quantity = 1, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        Dim typRouting As New cls_MFG_RoutingDetail With {.BOMID = typBOM.ID, .BatchSize = 1, .BudgetHours = 3}
+        typRouting.OperationLines = {New cls_MFG_RoutingOperation With {.OperationNo = 10, .OperationDesc = "Cut", .ProductID = lTube, .Quantity = 4, .FabricationHours = 2}}
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typRouting, typConnection))
         Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        typJob.BOMID = typBOM.ID
+        typJob.RoutingID = typRouting.ID
         Dim clsJob As New clsMFGJob(typConnection)
         Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
 
-        Dim typRead As cls_MFG_Job = clsJob.GetMFG_Job(typJob.ID, True)
+        Dim typRead As cls_MFG_Job = clsJob.GetMFG_Job(typJob.ID)
 
         Assert.Equal("JOB-1", typRead.JobNumber)
         Assert.Equal(#3/5/2027#, typRead.ScheduledFinishDate)
+        ' With its process, its bill of materials and its routing; the first process is named after the bill.
+        Assert.Equal({lTube}, typRead.Processes.Select(Function(p) p.ProductID).ToArray)
+        Assert.Equal(typBOM.ID, typRead.BOMDetails.ID)
+        Assert.Equal(3.0, CDbl(typRead.RoutingDetails.BudgetHours))
+        Assert.Equal("FRAME", typRead.Processes(0)._Description)
         ' The job's scrap, completion and variance lines (each naming its employee) read empty.
         Assert.Equal(0, New clsMFGJobScrap(typConnection).GetMFG_JobScrapLines(typJob.ID).Tables(0).Rows.Count)
         Assert.Equal(0, New clsMFGJobCompleteLine(typConnection).GetMFG_JobCompleteLines(typJob.ID).Tables(0).Rows.Count)
