@@ -225,4 +225,63 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub OffsiteOperationKeepsItsExternalMovementsAcrossTheSave()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        ' The tubes are galvanised off site (operation 5 as the screen numbers it): 1 ready to go, 2 there now.
+        typJob.OperationLines = {typJob.OperationLines(0),
+                                 New cls_MFG_JobOperation With {.ID = 5, .OperationNo = 20, .OperationDesc = "Galvanise", .ProductID = lTube, .Quantity = 4, ._Offsite = YesNoType.Yes}}
+        typJob.ExternalMovementLines = {New cls_MFG_JobExtMovement With {.OperationID = 5, .ReadyQty = 1, .OffsiteQty = 2, .DateRequired = #3/3/2027#}}
+        Dim clsJob As New clsMFGJob(typConnection)
+
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+
+        Dim typRead As New cls_MFG_Job With {.ID = typJob.ID}
+        Call New clsMFGJobExtMovement(typConnection).PopulateExtMovementLines(typRead)
+        Assert.Equal(1, typRead.ExternalMovementLines.Length)
+        ' The movement now points at the saved galvanising operation; one tube is still to be sent.
+        Dim dtvMovements As DataView = New clsMFGJobExtMovement(typConnection).GetMFGJobExtMovements(typJob.ID)
+        Assert.Equal("Galvanise", dtvMovements(0)("OperationDesc").ToString)
+        Assert.Equal(1.0, CDbl(dtvMovements(0)("PendingQty")))
+        Assert.Equal(#3/3/2027#, typRead.ExternalMovementLines(0).DateRequired)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledPickJobOfAnMfgJobReleasesTheBinsItReserved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', 3)"))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 3, 'T1', @BinID, 100)",
+                                                       New Hashtable From {{"@ProductID", lTube}, {"@BinID", lBinID}}))
+        Dim lBatchBinID As Long = typConnection.dbcConnector.Identity
+        Dim typPick As New cls_MFG_PickJob With {.JobID = typJob.ID, ._JobNumber = typJob.JobNumber, .WarehouseID = 3, .PickDate = #3/2/2027#, .PickQty = 10,
+                                              .StatusID = CLng(clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection))}
+        ' The tubes are picked in packs of 4.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, 9, 4)", New Hashtable From {{"@ProductID", lTube}}))
+        typPick.PickJobLines.Add(New cls_MFG_PickJobLine With {.LineNumber = "1", .ProductID = lTube, .ProductUOMID = typConnection.dbcConnector.Identity, .Quantity = 10, .SOHQuantity = 40, ._UOMConvQty = 4})
+        typPick.PickJobLines(0).BatchBinLines.Add(New cls_MFG_PickJobBatchBin With {.ProductID = lTube, .SerialBatch = "T1", .BinLocationID = lBinID, .ProdWHBatchBinID = lBatchBinID, .Quantity = 10})
+        Dim clsPick As New clsPickJob(typConnection)
+        Assert.True(clsPick.InsertMFG_PickJob(typPick, False, False, typConnection))
+        Dim ReservedQty = Function() CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0))
+        Assert.Equal(40D, ReservedQty())
+
+        Assert.True(clsPick.CancelPickJob(typPick.ID, typConnection))
+
+        Assert.Equal(0D, ReservedQty())
+        Assert.Equal(0L, clsPick.GetMFG_PickJob(typPick.ID).ID)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [MFG_PickJobBatchBin] WHERE [PickJobID] = " & typPick.ID).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

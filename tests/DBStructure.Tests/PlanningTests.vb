@@ -192,4 +192,22 @@ Public Class PlanningTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub OnlyCardsNotFinishedNorStartedOnCanBeScheduled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim StatusID = Function(eStatus As eBatchCardStatus) CLng(clsBatchCardStatusVar.GetValue(eStatus, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim bInProduction As Boolean
+
+        Assert.True(clsPlanningCommon.CanStatusAllowScheduling(StatusID(eBatchCardStatus.Entered), 0, typConnection, bInProduction))
+        Assert.False(bInProduction)
+        ' In progress: until the first completion.
+        Assert.True(clsPlanningCommon.CanStatusAllowScheduling(StatusID(eBatchCardStatus.InProgress), 0, typConnection))
+        Assert.False(clsPlanningCommon.CanStatusAllowScheduling(StatusID(eBatchCardStatus.InProgress), 20, typConnection, bInProduction))
+        Assert.True(bInProduction)
+        Assert.False(clsPlanningCommon.CanStatusAllowScheduling(StatusID(eBatchCardStatus.Completed), 0, typConnection, bInProduction))
+        Assert.True(bInProduction)
+        Assert.False(clsPlanningCommon.CanBatchCardBeScheduled(New cls_FML_BatchCard With {.StatusID = StatusID(eBatchCardStatus.Cancelled)}, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

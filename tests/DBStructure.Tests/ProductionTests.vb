@@ -165,7 +165,7 @@ Public Class ProductionTests
     End Sub
 
     <Fact>
-    Public Sub PickJobOfABatchCardIsNumberedAfterItAndPutsTheCardInProgress()
+    Public Sub PickJobOfABatchCardIsNumberedAfterItReservesItsBinsAndPutsTheCardInProgress()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
         TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
@@ -177,7 +177,14 @@ Public Class ProductionTests
         typCard.BatchProcLines = {}
         Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
         Dim typJob As New cls_FML_BatchPickJob With {.BatchCardID = typCard.ID, .WarehouseID = 3, .PickDate = #1/6/2027#, .PickQty = 200, ._BatchNumber = typCard.BatchNumber}
-        typJob.PickJobLines.Add(New cls_FML_BatchPickJobLine With {.LineNumber = "1", .ProductID = lResin, .MixName = "Mix", .Quantity = 120, .SOHQuantity = 120, .NeededQty = 120, .NeededSOHQty = 120})
+        typJob.PickJobLines.Add(New cls_FML_BatchPickJobLine With {.LineNumber = "1", .ProductID = lResin, .MixName = "Mix", .Quantity = 120, .SOHQuantity = 120, .NeededQty = 120, .NeededSOHQty = 120, ._UOMConvQty = 1})
+        ' The resin is picked from lot R1 in bin A01.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', 3)"))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 3, 'R1', @BinID, 500)",
+                                                       New Hashtable From {{"@ProductID", lResin}, {"@BinID", lBinID}}))
+        Dim lBatchBinID As Long = typConnection.dbcConnector.Identity
+        typJob.PickJobLines(0).BatchBinLines.Add(New cls_FML_BatchPickJobBatchBin With {.SerialBatch = "R1", .BinLocationID = lBinID, .ProdWHBatchBinID = lBatchBinID, .Quantity = 120})
         typJob.FinishedProducts.Add(New cls_FML_BatchPickJobFinProd With {.ProductID = lPaint, .PickQty = 200, .SOHPickQty = 200})
 
         Assert.True(clsBatchPickJob.InsertFML_BatchPickJob(typJob, False, False, typConnection))
@@ -188,6 +195,9 @@ Public Class ProductionTests
         Assert.Equal(1, dtLines.Rows.Count)
         Assert.Equal(120.0, CDbl(dtLines.Rows(0)("Quantity")))
         Assert.Equal(200.0, clsBatchPickJobFinProd.GetFML_BatchPickJobFinProd(" WHERE [BatchPickJobID] = " & typJob.ID, typConnection).PickQty)
+        ' The lot's stock in the bin is reserved for the pick, and the job reads back with it.
+        Assert.Equal(120D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+        Assert.Equal({"A01"}, clsBatchPickJobBatchBin.GetFML_BatchPickJobBatchBin(typJob.ID, typRead.StatusID, typConnection).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("BinLocationCode").ToString).ToArray)
         Dim rowCard As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ActivePickJobID], [StatusID] FROM [FML_BatchCard] WHERE [ID] = " & typCard.ID).Tables(0).Rows(0)
         Assert.Equal(typJob.ID, CLng(rowCard("ActivePickJobID")))
         Assert.Equal(CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection)), CLng(rowCard("StatusID")))
@@ -195,7 +205,7 @@ Public Class ProductionTests
     End Sub
 
     <Fact>
-    Public Sub BatchCardSavesItsCompletionsAndUsedBatchesAndPutsTheRestOnOrder()
+    Public Sub BatchCardSavesItsCompletionsWithTheirPartsAndUsedBatchesAndPutsTheRestOnOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
@@ -208,6 +218,8 @@ Public Class ProductionTests
         typCard.BatchProcLines = {}
         ' 200 of paint expected, 60 already made; 70 of resin lot R1 used so far.
         typCard.CompletionLines = {New cls_FML_BatchCardCompletion With {.ProductID = lPaint, .WarehouseID = 3, .EstimatedQty = 200, .ActualQty = 60, .CompletionDate = #1/6/2027 10:00:00 AM#, .SerialBatch = "B0001"}}
+        ' The 60 made took 36 of the resin lot.
+        typCard.CompletionLines(0).CompletionParts.Add(New cls_FML_BatchCardCompletePart With {.ProductID = lResin, .SerialBatch = "R1", .MixName = "Mix", .Quantity = 36})
         typCard.CompletionPartsUsed.Add(New cls_FML_BatchCardPartsUsed With {.ProductID = lResin, .SerialBatch = "R1", .MixName = "Mix", .UsedQty = 70, .PickedQty = 70})
 
         Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
@@ -221,7 +233,39 @@ Public Class ProductionTests
         Dim typUsed As cls_FML_BatchCardPartsUsed = clsBatchCardPartsUsed.Populate_FML_BatchCardPartsUsed(clsBatchCardPartsUsed.GetFML_BatchCardPartsUsed(typCard.ID, typConnection).Tables(0).DefaultView, typConnection)
         Assert.Equal("R1", typUsed.SerialBatch)
         Assert.Equal(70D, typUsed.UsedQty)
+        Dim lstParts As List(Of cls_FML_BatchCardCompletePart) = clsBatchCardCompletePart.GetCompletionParts(typCard.CompletionLines(0).ID, typConnection)
+        Assert.Equal({"R1"}, lstParts.Select(Function(p) p.SerialBatch).ToArray)
+        Assert.Equal(36.0, lstParts(0).Quantity)
+        Assert.Equal(typCard.ID, lstParts(0).BatchCardID)
         Assert.Equal(70.0, CDbl(typConnection.dbcConnector.GetDataSet("SELECT [SOHStdQtyCompleted] FROM [FML_BatchCardLine] WHERE [BatchCardID] = " & typCard.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub MultiProductBatchCardCountsEachProductsCompletionsAndPutsTheRestOnOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        Dim lWhite As Long = SeedProduct(typConnection, "WHITE")
+        Dim lGrey As Long = SeedProduct(typConnection, "GREY")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        For Each lProductID As Long In {lWhite, lGrey, lResin}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lProductID}}))
+        Next
+        ' One mix made into 100 white and 50 grey; 30 white made so far.
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lWhite, .Quantity = 150, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#, .MultipleProdFlag = YesNoType.Yes}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 90, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        typCard.FinishedProducts.Add(New cls_FML_BatchCardProduct With {.ProductID = lWhite, .EstimatedQty = 100, .SOHEstimatedQty = 100})
+        typCard.FinishedProducts.Add(New cls_FML_BatchCardProduct With {.ProductID = lGrey, .EstimatedQty = 50, .SOHEstimatedQty = 50})
+        typCard.CompletionLines = {New cls_FML_BatchCardCompletion With {.ProductID = lWhite, .WarehouseID = 3, .ActualQty = 30, .CompletionDate = #1/6/2027 10:00:00 AM#}}
+
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+
+        Dim dtProducts As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ProductID], [SOHCompletedQty] FROM [FML_BatchCardProduct] WHERE [BatchCardID] = " & typCard.ID & " ORDER BY [ProductID]").Tables(0)
+        Assert.Equal({30.0, 0.0}, dtProducts.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("SOHCompletedQty"))).ToArray)
+        ' What is still to come of each colour is on order from manufacturing.
+        Dim dtStock As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [MFGOnOrderQty] FROM [WMS_ProdWH] WHERE [ProductID] IN (" & lWhite & ", " & lGrey & ") ORDER BY [ProductID]").Tables(0)
+        Assert.Equal({70D, 50D}, dtStock.Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
