@@ -11488,6 +11488,9 @@ CREATE TABLE [ServerCustomerOrderPickShipment] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [CustomerOrderID] INT NOT NULL DEFAULT 0,
     [PackageID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL
 )
 GO
@@ -11650,6 +11653,545 @@ BEGIN
     VALUES (@PurchaseOrderID, @LineID, ISNULL(@SerialBatch, ''), @UseByDate, @GradeID, @BinLocationID, @QtyReceived, @QtyReceived * @ConversionQty,
         CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived END, CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived * @ConversionQty END,
         CASE WHEN @IsReceiptAll = 1 THEN @QtyReceived ELSE 0 END)
+END
+GO
+-- Server queue, customer orders: before the queue saves an order's pick again, the order's commitment (its lines' stock
+-- quantities, in the warehouse) and its reservations (what its batch details ship, on the bins they point at) come off the stock.
+CREATE PROCEDURE [dbo].[RollbackCustOrder] @CustomerOrderID INT
+AS
+BEGIN
+    UPDATE WMS_ProdWH SET CommittedQty = CommittedQty - Lines.SOHQuantity
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(CustomerOrderLine.SOHQuantity) AS SOHQuantity, CustomerOrderLine.ProductID, CustomerOrder.WarehouseID, CustomerOrder.PrincipalID
+        FROM CustomerOrderLine INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID
+        WHERE CustomerOrder.ID = @CustomerOrderID
+        GROUP BY CustomerOrderLine.ProductID, CustomerOrder.WarehouseID, CustomerOrder.PrincipalID) AS Lines
+    ON Lines.ProductID = WMS_ProdWH.ProductID AND Lines.WarehouseID = WMS_ProdWH.WarehouseID AND Lines.PrincipalID = WMS_ProdWH.PrincipalID
+    UPDATE WMS_ProdWHBatchBin SET ReservedQty = ReservedQty - Details.SOHQuantity
+    FROM WMS_ProdWHBatchBin
+    INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+        WHERE CustomerOrderID = @CustomerOrderID AND ProdWHBatchBinID > 0 GROUP BY ProdWHBatchBinID) AS Details
+    ON Details.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    WHERE WMS_ProdWHBatchBin.BinLocationID <> -99
+END
+GO
+-- Server queue, customer orders: each line's stock quantity becomes the larger of ordered and shipped in stock units (its unit's
+-- ConversionQty), and the order's lines are committed again against the product of the principal in the warehouse.
+CREATE PROCEDURE [dbo].[UpdateCustOrdCommitments] @CustomerOrderID INT
+AS
+BEGIN
+    UPDATE CustomerOrderLine SET SOHQuantity = (CASE WHEN QtyShipped > QtyOrdered THEN QtyShipped ELSE QtyOrdered END)
+        * ISNULL((SELECT NULLIF(ProdAltUOM.ConversionQty, 0) FROM ProdAltUOM WHERE ProdAltUOM.ID = CustomerOrderLine.ProductUOMID), 1)
+    WHERE CustomerOrderID = @CustomerOrderID
+    UPDATE WMS_ProdWH SET CommittedQty = CommittedQty + Lines.SOHQuantity
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(CustomerOrderLine.SOHQuantity) AS SOHQuantity, CustomerOrderLine.ProductID, CustomerOrder.WarehouseID, CustomerOrder.PrincipalID
+        FROM CustomerOrderLine INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID
+        WHERE CustomerOrder.ID = @CustomerOrderID
+        GROUP BY CustomerOrderLine.ProductID, CustomerOrder.WarehouseID, CustomerOrder.PrincipalID) AS Lines
+    ON Lines.ProductID = WMS_ProdWH.ProductID AND Lines.WarehouseID = WMS_ProdWH.WarehouseID AND Lines.PrincipalID = WMS_ProdWH.PrincipalID
+END
+GO
+-- Server queue, customer orders: a scanned batch of an order line (serial or batch, grade, dates and bin, in the line's unit) is
+-- saved as the line's batch detail, on the bin stock it names and in stock units too; an unpicked detail of the same batch and
+-- bin is updated, else a new one is made. The line ships what its batch details ship.
+CREATE PROCEDURE [dbo].[SaveCustOrdBatchLine] @CustomerOrderID INT, @CustomerOrderLineID INT, @SerialBatch NVARCHAR(255), @QtyOrdered DECIMAL(18,6),
+    @QtyShipped DECIMAL(18,6), @QtyPicked DECIMAL(18,6), @PickedFlag INT, @BinLocationID INT, @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME,
+    @PackageID INT, @ScannedFlag INT
+AS
+BEGIN
+    DECLARE @ProductID INT
+    DECLARE @ConversionQty DECIMAL(18,6)
+    DECLARE @ProdWHBatchBinID INT
+    DECLARE @SerialBatchID INT
+    SET @SerialBatch = ISNULL(@SerialBatch, '')
+    SELECT @ProductID = CustomerOrderLine.ProductID, @ConversionQty = ISNULL(NULLIF(ProdAltUOM.ConversionQty, 0), 1)
+    FROM CustomerOrderLine LEFT JOIN ProdAltUOM ON ProdAltUOM.ID = CustomerOrderLine.ProductUOMID
+    WHERE CustomerOrderLine.ID = @CustomerOrderLineID
+    SELECT @ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    FROM WMS_ProdWHBatchBin INNER JOIN CustomerOrder ON CustomerOrder.PrincipalID = WMS_ProdWHBatchBin.PrincipalID AND CustomerOrder.WarehouseID = WMS_ProdWHBatchBin.WarehouseID
+    WHERE CustomerOrder.ID = @CustomerOrderID AND WMS_ProdWHBatchBin.ProductID = @ProductID AND WMS_ProdWHBatchBin.BinLocationID = @BinLocationID
+    AND WMS_ProdWHBatchBin.Serial_Batch = @SerialBatch AND WMS_ProdWHBatchBin.GradeID = @GradeID
+    AND ISNULL(WMS_ProdWHBatchBin.UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(WMS_ProdWHBatchBin.MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    SELECT @SerialBatchID = WMS_ProdWHBatch.ID
+    FROM WMS_ProdWHBatch INNER JOIN CustomerOrder ON CustomerOrder.PrincipalID = WMS_ProdWHBatch.PrincipalID AND CustomerOrder.WarehouseID = WMS_ProdWHBatch.WarehouseID
+    WHERE CustomerOrder.ID = @CustomerOrderID AND WMS_ProdWHBatch.ProductID = @ProductID AND WMS_ProdWHBatch.Serial_Batch = @SerialBatch AND WMS_ProdWHBatch.GradeID = @GradeID
+    AND ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    SET @ProdWHBatchBinID = ISNULL(@ProdWHBatchBinID, 0)
+    SET @SerialBatchID = ISNULL(@SerialBatchID, 0)
+    IF EXISTS (SELECT ID FROM CustomerOrderBatchDetail WHERE CustomerOrderLineID = @CustomerOrderLineID AND QtyShipped = 0 AND QtyPicked = 0
+        AND ProdWHBatchBinID = @ProdWHBatchBinID AND SerialBatch = @SerialBatch AND GradeID = @GradeID
+        AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01'))
+        UPDATE CustomerOrderBatchDetail SET QtyOrdered = @QtyOrdered, SOHQtyOrdered = @QtyOrdered * @ConversionQty, QtyShipped = @QtyShipped,
+            SOHQtyShipped = @QtyShipped * @ConversionQty, QtyPicked = @QtyPicked, PickedFlag = @PickedFlag, PackageID = @PackageID, ScannedFlag = @ScannedFlag,
+            SerialBatchID = @SerialBatchID
+        WHERE CustomerOrderLineID = @CustomerOrderLineID AND QtyShipped = 0 AND QtyPicked = 0
+        AND ProdWHBatchBinID = @ProdWHBatchBinID AND SerialBatch = @SerialBatch AND GradeID = @GradeID
+        AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    ELSE
+        INSERT INTO CustomerOrderBatchDetail (CustomerOrderID, CustomerOrderLineID, ProductID, ProdWHBatchBinID, SerialBatchID, SerialBatch, UseByDate, MfgDate, GradeID,
+            QtyOrdered, QtyPicked, QtyShipped, SOHQtyOrdered, SOHQtyShipped, PackageID, PickedFlag, ScannedFlag)
+        VALUES (@CustomerOrderID, @CustomerOrderLineID, @ProductID, @ProdWHBatchBinID, @SerialBatchID, @SerialBatch, @UseByDate, @MfgDate, @GradeID,
+            @QtyOrdered, @QtyPicked, @QtyShipped, @QtyOrdered * @ConversionQty, @QtyShipped * @ConversionQty, @PackageID, @PickedFlag, @ScannedFlag)
+    UPDATE CustomerOrderLine SET QtyShipped = ISNULL((SELECT SUM(QtyShipped) FROM CustomerOrderBatchDetail WHERE CustomerOrderLineID = @CustomerOrderLineID), 0)
+    WHERE ID = @CustomerOrderLineID
+END
+GO
+-- Server queue, customer orders: the picker took a line's batch (in the line's unit) from another bin (@StockBinLocationID) than the
+-- one the line names (@BinLocationID): the stock moves there first, with a stock movement out of the one bin and into the other.
+CREATE PROCEDURE [dbo].[PickCustOrderkMoveStock] @CustomerOrderLineID INT, @StockBinLocationID INT, @QtyPicked DECIMAL(18,6), @SerialBatch NVARCHAR(255),
+    @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME, @BinLocationID INT, @UserID INT
+AS
+BEGIN
+    DECLARE @CustomerOrderID INT
+    DECLARE @PrincipalID INT
+    DECLARE @WarehouseID INT
+    DECLARE @ProductID INT
+    DECLARE @ProductUOMID INT
+    DECLARE @SOHQty DECIMAL(18,6)
+    SET @SerialBatch = ISNULL(@SerialBatch, '')
+    SELECT @CustomerOrderID = CustomerOrder.ID, @PrincipalID = CustomerOrder.PrincipalID, @WarehouseID = CustomerOrder.WarehouseID,
+        @ProductID = CustomerOrderLine.ProductID, @ProductUOMID = CustomerOrderLine.ProductUOMID, @SOHQty = @QtyPicked * ISNULL(NULLIF(ProdAltUOM.ConversionQty, 0), 1)
+    FROM CustomerOrderLine INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID
+    LEFT JOIN ProdAltUOM ON ProdAltUOM.ID = CustomerOrderLine.ProductUOMID
+    WHERE CustomerOrderLine.ID = @CustomerOrderLineID
+    INSERT INTO WMS_ProdWHBatchBin (PrincipalID, ProductID, WarehouseID, Serial_Batch, GradeID, UseByDate, MfgDate, BinLocationID, Active, SOHQty, ReservedQty)
+    SELECT @PrincipalID, @ProductID, @WarehouseID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, Bins.BinLocationID, 1, 0, 0
+    FROM (SELECT @StockBinLocationID AS BinLocationID UNION SELECT @BinLocationID) AS Bins
+    WHERE NOT EXISTS (SELECT ID FROM WMS_ProdWHBatchBin WHERE PrincipalID = @PrincipalID AND WarehouseID = @WarehouseID AND ProductID = @ProductID
+        AND BinLocationID = Bins.BinLocationID AND Serial_Batch = @SerialBatch AND GradeID = @GradeID
+        AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01'))
+    UPDATE WMS_ProdWHBatchBin SET SOHQty = SOHQty + CASE WHEN BinLocationID = @BinLocationID THEN @SOHQty ELSE -@SOHQty END, LastMovement = GETDATE()
+    WHERE PrincipalID = @PrincipalID AND WarehouseID = @WarehouseID AND ProductID = @ProductID AND BinLocationID IN (@StockBinLocationID, @BinLocationID)
+    AND Serial_Batch = @SerialBatch AND GradeID = @GradeID
+    AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, UserID, IsProcessed)
+    VALUES (@PrincipalID, @ProductID, @WarehouseID, @StockBinLocationID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, -@SOHQty, -@QtyPicked, @ProductUOMID,
+        GETDATE(), GETDATE(), 3, @CustomerOrderID, @UserID, 1)
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, UserID, IsProcessed)
+    VALUES (@PrincipalID, @ProductID, @WarehouseID, @BinLocationID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, @SOHQty, @QtyPicked, @ProductUOMID,
+        GETDATE(), GETDATE(), 3, @CustomerOrderID, @UserID, 1)
+END
+GO
+-- Server queue, customer orders: the order is picked. What its batch details ship goes from their bins to the order's dispatch bin
+-- (a stock pick out of the one and into the other; the details then point at the dispatch bin's stock) and is reserved there, and
+-- the order and its shipping lines are marked picked by the user; with @UpdateCommitments 1 its commitment is updated too.
+CREATE PROCEDURE [dbo].[PickCustOrder] @CustomerOrderID INT, @UserID INT, @UpdateCommitments INT = 0
+AS
+BEGIN
+    DECLARE @DispatchBinID INT
+    SELECT @DispatchBinID = DispatchBinID FROM CustomerOrder WHERE ID = @CustomerOrderID
+    IF @DispatchBinID > 0
+    BEGIN
+        INSERT INTO WMS_ProdWHBatchBin (PrincipalID, ProductID, WarehouseID, Serial_Batch, GradeID, UseByDate, MfgDate, BinLocationID, Active, SOHQty, ReservedQty)
+        SELECT DISTINCT Bin.PrincipalID, Bin.ProductID, Bin.WarehouseID, Bin.Serial_Batch, Bin.GradeID, Bin.UseByDate, Bin.MfgDate, @DispatchBinID, 1, 0, 0
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+        AND NOT EXISTS (SELECT Disp.ID FROM WMS_ProdWHBatchBin AS Disp WHERE Disp.PrincipalID = Bin.PrincipalID AND Disp.WarehouseID = Bin.WarehouseID
+            AND Disp.ProductID = Bin.ProductID AND Disp.BinLocationID = @DispatchBinID AND Disp.Serial_Batch = Bin.Serial_Batch AND Disp.GradeID = Bin.GradeID
+            AND ISNULL(Disp.UseByDate, '1900-01-01') = ISNULL(Bin.UseByDate, '1900-01-01') AND ISNULL(Disp.MfgDate, '1900-01-01') = ISNULL(Bin.MfgDate, '1900-01-01'))
+        INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+            TransactionDate, DocumentDate, TransactionType, ReferenceID, ReferenceDetailLineID, PackageID, UserID, IsProcessed)
+        SELECT Bin.PrincipalID, Bin.ProductID, Bin.WarehouseID, Bin.BinLocationID, Bin.Serial_Batch, Bin.GradeID, Bin.UseByDate, Bin.MfgDate,
+            -CustomerOrderBatchDetail.SOHQtyShipped, -CustomerOrderBatchDetail.QtyShipped, CustomerOrderLine.ProductUOMID, GETDATE(), GETDATE(), 11, @CustomerOrderID,
+            CustomerOrderBatchDetail.CustomerOrderLineID, CustomerOrderBatchDetail.PackageID, @UserID, 1
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        INNER JOIN CustomerOrderLine ON CustomerOrderLine.ID = CustomerOrderBatchDetail.CustomerOrderLineID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+        INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+            TransactionDate, DocumentDate, TransactionType, ReferenceID, ReferenceDetailLineID, PackageID, UserID, IsProcessed)
+        SELECT Bin.PrincipalID, Bin.ProductID, Bin.WarehouseID, @DispatchBinID, Bin.Serial_Batch, Bin.GradeID, Bin.UseByDate, Bin.MfgDate,
+            CustomerOrderBatchDetail.SOHQtyShipped, CustomerOrderBatchDetail.QtyShipped, CustomerOrderLine.ProductUOMID, GETDATE(), GETDATE(), 11, @CustomerOrderID,
+            CustomerOrderBatchDetail.CustomerOrderLineID, CustomerOrderBatchDetail.PackageID, @UserID, 1
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        INNER JOIN CustomerOrderLine ON CustomerOrderLine.ID = CustomerOrderBatchDetail.CustomerOrderLineID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+        UPDATE WMS_ProdWHBatchBin SET SOHQty = WMS_ProdWHBatchBin.SOHQty + Moved.SOHQuantity, LastMovement = GETDATE()
+        FROM WMS_ProdWHBatchBin
+        INNER JOIN (SELECT SUM(CustomerOrderBatchDetail.SOHQtyShipped) AS SOHQuantity, Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID, Bin.Serial_Batch, Bin.GradeID,
+                ISNULL(Bin.UseByDate, '1900-01-01') AS UseByDate, ISNULL(Bin.MfgDate, '1900-01-01') AS MfgDate
+            FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+            WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+            GROUP BY Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID, Bin.Serial_Batch, Bin.GradeID, ISNULL(Bin.UseByDate, '1900-01-01'), ISNULL(Bin.MfgDate, '1900-01-01')) AS Moved
+        ON Moved.PrincipalID = WMS_ProdWHBatchBin.PrincipalID AND Moved.WarehouseID = WMS_ProdWHBatchBin.WarehouseID AND Moved.ProductID = WMS_ProdWHBatchBin.ProductID
+        AND Moved.Serial_Batch = WMS_ProdWHBatchBin.Serial_Batch AND Moved.GradeID = WMS_ProdWHBatchBin.GradeID
+        AND Moved.UseByDate = ISNULL(WMS_ProdWHBatchBin.UseByDate, '1900-01-01') AND Moved.MfgDate = ISNULL(WMS_ProdWHBatchBin.MfgDate, '1900-01-01')
+        WHERE WMS_ProdWHBatchBin.BinLocationID = @DispatchBinID
+        UPDATE WMS_ProdWHBatchBin SET SOHQty = WMS_ProdWHBatchBin.SOHQty - Moved.SOHQuantity, LastMovement = GETDATE()
+        FROM WMS_ProdWHBatchBin
+        INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+            WHERE CustomerOrderID = @CustomerOrderID AND SOHQtyShipped <> 0 GROUP BY ProdWHBatchBinID) AS Moved
+        ON Moved.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+        WHERE WMS_ProdWHBatchBin.BinLocationID <> @DispatchBinID
+        UPDATE CustomerOrderBatchDetail SET ProdWHBatchBinID = Disp.ID
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        INNER JOIN WMS_ProdWHBatchBin AS Disp ON Disp.PrincipalID = Bin.PrincipalID AND Disp.WarehouseID = Bin.WarehouseID AND Disp.ProductID = Bin.ProductID
+            AND Disp.Serial_Batch = Bin.Serial_Batch AND Disp.GradeID = Bin.GradeID
+            AND ISNULL(Disp.UseByDate, '1900-01-01') = ISNULL(Bin.UseByDate, '1900-01-01') AND ISNULL(Disp.MfgDate, '1900-01-01') = ISNULL(Bin.MfgDate, '1900-01-01')
+            AND Disp.BinLocationID = @DispatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+    END
+    UPDATE WMS_ProdWHBatchBin SET ReservedQty = ReservedQty + Details.SOHQuantity
+    FROM WMS_ProdWHBatchBin
+    INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+        WHERE CustomerOrderID = @CustomerOrderID AND ProdWHBatchBinID > 0 GROUP BY ProdWHBatchBinID) AS Details
+    ON Details.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    WHERE WMS_ProdWHBatchBin.BinLocationID <> -99
+    UPDATE CustomerOrderLine SET PickedByUserID = @UserID WHERE CustomerOrderID = @CustomerOrderID AND QtyShipped <> 0
+    UPDATE CustomerOrder SET PickedByUserID = @UserID, WasPicked = 1, LastUserID = @UserID, LastUpdated = GETDATE() WHERE ID = @CustomerOrderID
+    IF @UpdateCommitments = 1
+        EXEC dbo.UpdateCustOrdCommitments @CustomerOrderID
+END
+GO
+-- Server queue, customer orders: the order is despatched. With @WasPicked 1 its batch details first point at the stock in the
+-- order's dispatch bin, where picking put it. Unless @AllowOverDespatch is 1, a bin without the stock refuses the despatch. The
+-- commitment and reservations are released, what the details ship leaves the stock (a stock despatch out of each bin, and the
+-- bin, warehouse and batch stock on hand), and the order goes to Delivered when it requires delivery, else to Despatched.
+CREATE PROCEDURE [dbo].[DespatchCustOrder] @CustomerOrderID INT, @UserID INT, @WasPicked INT = 1, @AllowOverDespatch INT = 0
+AS
+BEGIN
+    DECLARE @DispatchBinID INT
+    SELECT @DispatchBinID = DispatchBinID FROM CustomerOrder WHERE ID = @CustomerOrderID
+    IF @WasPicked = 1 AND @DispatchBinID > 0
+        UPDATE CustomerOrderBatchDetail SET ProdWHBatchBinID = Disp.ID
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        INNER JOIN WMS_ProdWHBatchBin AS Disp ON Disp.PrincipalID = Bin.PrincipalID AND Disp.WarehouseID = Bin.WarehouseID AND Disp.ProductID = Bin.ProductID
+            AND Disp.Serial_Batch = Bin.Serial_Batch AND Disp.GradeID = Bin.GradeID
+            AND ISNULL(Disp.UseByDate, '1900-01-01') = ISNULL(Bin.UseByDate, '1900-01-01') AND ISNULL(Disp.MfgDate, '1900-01-01') = ISNULL(Bin.MfgDate, '1900-01-01')
+            AND Disp.BinLocationID = @DispatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+    IF @AllowOverDespatch = 0 AND EXISTS (SELECT WMS_ProdWHBatchBin.ID FROM WMS_ProdWHBatchBin
+        INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+            WHERE CustomerOrderID = @CustomerOrderID GROUP BY ProdWHBatchBinID) AS Shipped ON Shipped.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+        WHERE WMS_ProdWHBatchBin.SOHQty < Shipped.SOHQuantity)
+    BEGIN
+        RAISERROR ('The order cannot be despatched: a bin does not hold the stock it ships.', 16, 1)
+        RETURN
+    END
+    EXEC dbo.RollbackCustOrder @CustomerOrderID
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, ReferenceDetailLineID, PackageID, UserID, IsProcessed)
+    SELECT Bin.PrincipalID, Bin.ProductID, Bin.WarehouseID, Bin.BinLocationID, Bin.Serial_Batch, Bin.GradeID, Bin.UseByDate, Bin.MfgDate,
+        -CustomerOrderBatchDetail.SOHQtyShipped, -CustomerOrderBatchDetail.QtyShipped, CustomerOrderLine.ProductUOMID, GETDATE(), GETDATE(), 2, @CustomerOrderID,
+        CustomerOrderBatchDetail.CustomerOrderLineID, CustomerOrderBatchDetail.PackageID, @UserID, 1
+    FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+    INNER JOIN CustomerOrderLine ON CustomerOrderLine.ID = CustomerOrderBatchDetail.CustomerOrderLineID
+    WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0
+    UPDATE WMS_ProdWHBatchBin SET SOHQty = WMS_ProdWHBatchBin.SOHQty - Shipped.SOHQuantity, LastMovement = GETDATE()
+    FROM WMS_ProdWHBatchBin
+    INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+        WHERE CustomerOrderID = @CustomerOrderID GROUP BY ProdWHBatchBinID) AS Shipped ON Shipped.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    UPDATE WMS_ProdWH SET SOHQty = WMS_ProdWH.SOHQty - Shipped.SOHQuantity, DateLastMovement = GETDATE()
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(CustomerOrderBatchDetail.SOHQtyShipped) AS SOHQuantity, Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID
+        GROUP BY Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID) AS Shipped
+    ON Shipped.PrincipalID = WMS_ProdWH.PrincipalID AND Shipped.WarehouseID = WMS_ProdWH.WarehouseID AND Shipped.ProductID = WMS_ProdWH.ProductID
+    UPDATE WMS_ProdWHBatch SET SOHQty = WMS_ProdWHBatch.SOHQty - Shipped.SOHQuantity
+    FROM WMS_ProdWHBatch
+    INNER JOIN (SELECT SUM(CustomerOrderBatchDetail.SOHQtyShipped) AS SOHQuantity, Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID, Bin.Serial_Batch, Bin.GradeID,
+            ISNULL(Bin.UseByDate, '1900-01-01') AS UseByDate, ISNULL(Bin.MfgDate, '1900-01-01') AS MfgDate
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID
+        GROUP BY Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID, Bin.Serial_Batch, Bin.GradeID, ISNULL(Bin.UseByDate, '1900-01-01'), ISNULL(Bin.MfgDate, '1900-01-01')) AS Shipped
+    ON Shipped.PrincipalID = WMS_ProdWHBatch.PrincipalID AND Shipped.WarehouseID = WMS_ProdWHBatch.WarehouseID AND Shipped.ProductID = WMS_ProdWHBatch.ProductID
+    AND Shipped.Serial_Batch = WMS_ProdWHBatch.Serial_Batch AND Shipped.GradeID = WMS_ProdWHBatch.GradeID
+    AND Shipped.UseByDate = ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') AND Shipped.MfgDate = ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01')
+    UPDATE CustomerOrder SET OperationalStatusID = ISNULL((SELECT MIN(Param.ID) FROM Param WHERE Param.Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS'
+            AND Param.NumField1 = CASE WHEN CustomerOrder.DeliveryRequired = 1 THEN 7 ELSE 6 END), CustomerOrder.OperationalStatusID),
+        DespatchDate = GETDATE(), LastUserID = @UserID, LastUpdated = GETDATE()
+    WHERE ID = @CustomerOrderID
+END
+GO
+-- Server queue, bulk pick slips: each order on the slip that is not cancelled is rolled back (dbo.RollbackCustOrder).
+CREATE PROCEDURE [dbo].[RollbackCustOrderBulkSlip] @BulkPickSlipID INT
+AS
+BEGIN
+    DECLARE @CustomerOrderID INT
+    DECLARE csrOrders CURSOR LOCAL FOR
+        SELECT ID FROM CustomerOrder WHERE BulkPickSlipID = @BulkPickSlipID
+        AND OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+    OPEN csrOrders
+    FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    WHILE @@FETCH_STATUS = 0
+    BEGIN
+        EXEC dbo.RollbackCustOrder @CustomerOrderID
+        FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    END
+    CLOSE csrOrders
+    DEALLOCATE csrOrders
+END
+GO
+-- Server queue, bulk pick slips: the commitment of each order on the slip that is not cancelled is updated (dbo.UpdateCustOrdCommitments).
+CREATE PROCEDURE [dbo].[UpdateBulkCustOrdCommitments] @BulkPickSlipID INT
+AS
+BEGIN
+    DECLARE @CustomerOrderID INT
+    DECLARE csrOrders CURSOR LOCAL FOR
+        SELECT ID FROM CustomerOrder WHERE BulkPickSlipID = @BulkPickSlipID
+        AND OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+    OPEN csrOrders
+    FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    WHILE @@FETCH_STATUS = 0
+    BEGIN
+        EXEC dbo.UpdateCustOrdCommitments @CustomerOrderID
+        FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    END
+    CLOSE csrOrders
+    DEALLOCATE csrOrders
+END
+GO
+-- Server queue, bulk pick slips: each order on the slip that is not cancelled is picked (dbo.PickCustOrder), and the slip is
+-- picked by the user and released.
+CREATE PROCEDURE [dbo].[PickBulkCustOrder] @BulkPickSlipID INT, @UserID INT
+AS
+BEGIN
+    DECLARE @CustomerOrderID INT
+    DECLARE csrOrders CURSOR LOCAL FOR
+        SELECT ID FROM CustomerOrder WHERE BulkPickSlipID = @BulkPickSlipID
+        AND OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+    OPEN csrOrders
+    FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    WHILE @@FETCH_STATUS = 0
+    BEGIN
+        EXEC dbo.PickCustOrder @CustomerOrderID, @UserID, 0
+        FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    END
+    CLOSE csrOrders
+    DEALLOCATE csrOrders
+    UPDATE CustomerOrderBulkSlip SET StatusID = ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 5), StatusID),
+        AssignedToID = 0, LastUserID = @UserID, LastUpdated = GETDATE()
+    WHERE ID = @BulkPickSlipID
+END
+GO
+-- Server queue, bulk pick slips: a scanned batch of a product (in the unit @ProductUOMID, from a bin) is shared out over the lines
+-- of that product on the slip's orders that are not cancelled (for one destination when @DestinationID is set), first order and
+-- line first, each taking what it still lacks in stock units and the last one the rest; each share is a batch detail of its line
+-- on the bin stock scanned, and the line ships it (a line no longer backordered lacks nothing further).
+CREATE PROCEDURE [dbo].[SaveCustOrdBulkPickBatchLine] @BulkPickSlipID INT, @QtyShipped DECIMAL(18,6), @QtyPicked DECIMAL(18,6), @PickedFlag INT,
+    @BinLocationID INT, @ProductID INT, @ProductUOMID INT, @SerialBatch NVARCHAR(255), @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME,
+    @PackageID INT, @DestinationID INT
+AS
+BEGIN
+    DECLARE @ConversionQty DECIMAL(18,6)
+    DECLARE @SOHShipped DECIMAL(18,6)
+    DECLARE @SOHPicked DECIMAL(18,6)
+    DECLARE @ProdWHBatchBinID INT
+    DECLARE @SerialBatchID INT
+    DECLARE @LineID INT
+    DECLARE @OrderID INT
+    DECLARE @LineConversionQty DECIMAL(18,6)
+    DECLARE @SOHLacking DECIMAL(18,6)
+    DECLARE @IsLast INT
+    DECLARE @ShareShipped DECIMAL(18,6)
+    DECLARE @SharePicked DECIMAL(18,6)
+    SET @SerialBatch = ISNULL(@SerialBatch, '')
+    SELECT @ConversionQty = NULLIF(ConversionQty, 0) FROM ProdAltUOM WHERE ID = @ProductUOMID
+    SET @ConversionQty = ISNULL(@ConversionQty, 1)
+    SET @SOHShipped = @QtyShipped * @ConversionQty
+    SET @SOHPicked = @QtyPicked * @ConversionQty
+    SELECT @ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    FROM WMS_ProdWHBatchBin INNER JOIN CustomerOrderBulkSlip ON CustomerOrderBulkSlip.PrincipalID = WMS_ProdWHBatchBin.PrincipalID
+        AND CustomerOrderBulkSlip.WarehouseID = WMS_ProdWHBatchBin.WarehouseID
+    WHERE CustomerOrderBulkSlip.ID = @BulkPickSlipID AND WMS_ProdWHBatchBin.ProductID = @ProductID AND WMS_ProdWHBatchBin.BinLocationID = @BinLocationID
+    AND WMS_ProdWHBatchBin.Serial_Batch = @SerialBatch AND WMS_ProdWHBatchBin.GradeID = @GradeID
+    AND ISNULL(WMS_ProdWHBatchBin.UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(WMS_ProdWHBatchBin.MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    SELECT @SerialBatchID = WMS_ProdWHBatch.ID
+    FROM WMS_ProdWHBatch INNER JOIN CustomerOrderBulkSlip ON CustomerOrderBulkSlip.PrincipalID = WMS_ProdWHBatch.PrincipalID
+        AND CustomerOrderBulkSlip.WarehouseID = WMS_ProdWHBatch.WarehouseID
+    WHERE CustomerOrderBulkSlip.ID = @BulkPickSlipID AND WMS_ProdWHBatch.ProductID = @ProductID AND WMS_ProdWHBatch.Serial_Batch = @SerialBatch
+    AND WMS_ProdWHBatch.GradeID = @GradeID
+    AND ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    SET @ProdWHBatchBinID = ISNULL(@ProdWHBatchBinID, 0)
+    SET @SerialBatchID = ISNULL(@SerialBatchID, 0)
+    DECLARE csrLines CURSOR LOCAL FOR
+        SELECT CustomerOrderLine.ID, CustomerOrderLine.CustomerOrderID, ISNULL(NULLIF(ProdAltUOM.ConversionQty, 0), 1),
+            (CustomerOrderLine.QtyOrdered - CustomerOrderLine.QtyShipped) * ISNULL(NULLIF(ProdAltUOM.ConversionQty, 0), 1),
+            CASE WHEN EXISTS (SELECT LaterLine.ID FROM CustomerOrderLine AS LaterLine INNER JOIN CustomerOrder AS LaterOrder ON LaterOrder.ID = LaterLine.CustomerOrderID
+                WHERE LaterOrder.BulkPickSlipID = @BulkPickSlipID AND LaterLine.ProductID = @ProductID
+                AND (@DestinationID = 0 OR LaterOrder.DestinationID = @DestinationID)
+                AND LaterOrder.OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+                AND (LaterOrder.ID > CustomerOrder.ID OR (LaterOrder.ID = CustomerOrder.ID AND LaterLine.ID > CustomerOrderLine.ID))) THEN 0 ELSE 1 END
+        FROM CustomerOrderLine INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID
+        LEFT JOIN ProdAltUOM ON ProdAltUOM.ID = CustomerOrderLine.ProductUOMID
+        WHERE CustomerOrder.BulkPickSlipID = @BulkPickSlipID AND CustomerOrderLine.ProductID = @ProductID
+        AND (@DestinationID = 0 OR CustomerOrder.DestinationID = @DestinationID)
+        AND CustomerOrder.OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+        ORDER BY CustomerOrder.ID, CustomerOrderLine.ID
+    OPEN csrLines
+    FETCH NEXT FROM csrLines INTO @LineID, @OrderID, @LineConversionQty, @SOHLacking, @IsLast
+    WHILE @@FETCH_STATUS = 0
+    BEGIN
+        IF @SOHLacking < 0 SET @SOHLacking = 0
+        SET @ShareShipped = CASE WHEN @IsLast = 1 OR @SOHShipped < @SOHLacking THEN @SOHShipped ELSE @SOHLacking END
+        SET @SharePicked = CASE WHEN @IsLast = 1 OR @SOHPicked < @SOHLacking THEN @SOHPicked ELSE @SOHLacking END
+        IF @ShareShipped <> 0 OR @SharePicked <> 0
+        BEGIN
+            INSERT INTO CustomerOrderBatchDetail (CustomerOrderID, CustomerOrderLineID, ProductID, ProdWHBatchBinID, SerialBatchID, SerialBatch, UseByDate, MfgDate, GradeID,
+                QtyOrdered, QtyPicked, QtyShipped, SOHQtyOrdered, SOHQtyShipped, PackageID, PickedFlag, ScannedFlag)
+            VALUES (@OrderID, @LineID, @ProductID, @ProdWHBatchBinID, @SerialBatchID, @SerialBatch, @UseByDate, @MfgDate, @GradeID,
+                0, @SharePicked / @LineConversionQty, @ShareShipped / @LineConversionQty, 0, @ShareShipped, @PackageID, @PickedFlag, 1)
+            UPDATE CustomerOrderLine SET QtyShipped = QtyShipped + @ShareShipped / @LineConversionQty,
+                BackOrderQty = CASE WHEN BackOrderQty = 0 OR QtyOrdered - QtyShipped - @ShareShipped / @LineConversionQty < 0 THEN 0
+                    ELSE QtyOrdered - QtyShipped - @ShareShipped / @LineConversionQty END
+            WHERE ID = @LineID
+        END
+        SET @SOHShipped = @SOHShipped - @ShareShipped
+        SET @SOHPicked = @SOHPicked - @SharePicked
+        FETCH NEXT FROM csrLines INTO @LineID, @OrderID, @LineConversionQty, @SOHLacking, @IsLast
+    END
+    CLOSE csrLines
+    DEALLOCATE csrLines
+END
+GO
+-- Server queue, bulk pick slips: a scanned batch of a product (in the unit @ProductUOMID) was taken from another bin
+-- (@StockBinLocationID) than the one the slip names (@BinLocationID): the stock moves there first, with a stock movement out of
+-- the one bin and into the other, in the slip's principal and warehouse.
+CREATE PROCEDURE [dbo].[PickCustOrderBulkSlipkMoveStock] @BulkPickSlipID INT, @QtyPicked DECIMAL(18,6), @BinLocationID INT, @ProductID INT, @ProductUOMID INT,
+    @SerialBatch NVARCHAR(255), @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME, @DestinationID INT, @StockBinLocationID INT, @UserID INT
+AS
+BEGIN
+    DECLARE @PrincipalID INT
+    DECLARE @WarehouseID INT
+    DECLARE @SOHQty DECIMAL(18,6)
+    SET @SerialBatch = ISNULL(@SerialBatch, '')
+    SELECT @PrincipalID = PrincipalID, @WarehouseID = WarehouseID FROM CustomerOrderBulkSlip WHERE ID = @BulkPickSlipID
+    SELECT @SOHQty = NULLIF(ConversionQty, 0) FROM ProdAltUOM WHERE ID = @ProductUOMID
+    SET @SOHQty = @QtyPicked * ISNULL(@SOHQty, 1)
+    INSERT INTO WMS_ProdWHBatchBin (PrincipalID, ProductID, WarehouseID, Serial_Batch, GradeID, UseByDate, MfgDate, BinLocationID, Active, SOHQty, ReservedQty)
+    SELECT @PrincipalID, @ProductID, @WarehouseID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, Bins.BinLocationID, 1, 0, 0
+    FROM (SELECT @StockBinLocationID AS BinLocationID UNION SELECT @BinLocationID) AS Bins
+    WHERE NOT EXISTS (SELECT ID FROM WMS_ProdWHBatchBin WHERE PrincipalID = @PrincipalID AND WarehouseID = @WarehouseID AND ProductID = @ProductID
+        AND BinLocationID = Bins.BinLocationID AND Serial_Batch = @SerialBatch AND GradeID = @GradeID
+        AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01'))
+    UPDATE WMS_ProdWHBatchBin SET SOHQty = SOHQty + CASE WHEN BinLocationID = @BinLocationID THEN @SOHQty ELSE -@SOHQty END, LastMovement = GETDATE()
+    WHERE PrincipalID = @PrincipalID AND WarehouseID = @WarehouseID AND ProductID = @ProductID AND BinLocationID IN (@StockBinLocationID, @BinLocationID)
+    AND Serial_Batch = @SerialBatch AND GradeID = @GradeID
+    AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, UserID, IsProcessed)
+    VALUES (@PrincipalID, @ProductID, @WarehouseID, @StockBinLocationID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, -@SOHQty, -@QtyPicked, @ProductUOMID,
+        GETDATE(), GETDATE(), 3, @BulkPickSlipID, @UserID, 1)
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, UserID, IsProcessed)
+    VALUES (@PrincipalID, @ProductID, @WarehouseID, @BinLocationID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, @SOHQty, @QtyPicked, @ProductUOMID,
+        GETDATE(), GETDATE(), 3, @BulkPickSlipID, @UserID, 1)
+END
+GO
+-- Server queue, bulk pick slips: a cross-dock freight item of the slip's manifest (a consignment's item line, no warehouse stock)
+-- scanned as picked takes the scan's time.
+CREATE PROCEDURE [dbo].[SaveCustOrdCrossDockPick] @BulkPickSlipID INT, @CNItemLineID INT, @PickedFlag INT
+AS
+BEGIN
+    UPDATE TMS_CNItemLine SET LastScanDate = GETDATE()
+    WHERE ID = @CNItemLineID AND @PickedFlag = 1
+    AND ID IN (SELECT TMS_ManifestLine.CNItemLineID FROM TMS_ManifestLine INNER JOIN CustomerOrderBulkSlip ON CustomerOrderBulkSlip.ManifestID = TMS_ManifestLine.ManifestID
+        WHERE CustomerOrderBulkSlip.ID = @BulkPickSlipID)
+END
+GO
+-- Server queue, stock orders: a stock order made on a handheld, from its principal, warehouse, reference and user; status
+-- Entered, its lines follow from the queue.
+CREATE PROCEDURE [dbo].[InsertStockOrder] @PrincipalID INT, @WarehouseID INT, @Reference NVARCHAR(255), @UserID INT
+AS
+BEGIN
+    INSERT INTO StockOrder (PrincipalID, WarehouseID, Reference, EnteredByID, LastUserID, OrderDate, DateEntered, LastUpdated, StatusID)
+    VALUES (@PrincipalID, @WarehouseID, ISNULL(@Reference, ''), @UserID, @UserID, GETDATE(), GETDATE(), GETDATE(),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 1), 0))
+END
+GO
+-- Server queue, stock orders: before the queue saves a receipt again, what the order has on order comes off the warehouse stock
+-- (its lines) and its batches (its batch details), unless the order is in Exception, and its lines have received nothing.
+CREATE PROCEDURE [dbo].[RollbackStockOrder] @StockOrderID INT
+AS
+BEGIN
+    UPDATE WMS_ProdWH SET OnOrderQty = WMS_ProdWH.OnOrderQty - Lines.SOHQtyOrdered
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(StockOrderLine.SOHQtyOrdered) AS SOHQtyOrdered, StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID
+        FROM StockOrderLine INNER JOIN StockOrder ON StockOrder.ID = StockOrderLine.StockOrderID
+        WHERE StockOrder.ID = @StockOrderID
+        AND StockOrder.StatusID NOT IN (SELECT ID FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 5)
+        GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID) AS Lines
+    ON Lines.PrincipalID = WMS_ProdWH.PrincipalID AND Lines.WarehouseID = WMS_ProdWH.WarehouseID AND Lines.ProductID = WMS_ProdWH.ProductID
+    UPDATE WMS_ProdWHBatch SET OnOrderQty = WMS_ProdWHBatch.OnOrderQty - Batches.SOHQtyOrdered
+    FROM WMS_ProdWHBatch
+    INNER JOIN (SELECT SUM(StockOrderBatchDetail.SOHQtyOrdered) AS SOHQtyOrdered, StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID,
+            StockOrderBatchDetail.SerialBatch, StockOrderBatchDetail.GradeID, ISNULL(StockOrderBatchDetail.UseByDate, '1900-01-01') AS UseByDate,
+            ISNULL(StockOrderBatchDetail.MfgDate, '1900-01-01') AS MfgDate
+        FROM StockOrderBatchDetail INNER JOIN StockOrderLine ON StockOrderLine.ID = StockOrderBatchDetail.StockOrderLineID
+        INNER JOIN StockOrder ON StockOrder.ID = StockOrderLine.StockOrderID
+        WHERE StockOrder.ID = @StockOrderID
+        AND StockOrder.StatusID NOT IN (SELECT ID FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 5)
+        GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID, StockOrderBatchDetail.SerialBatch, StockOrderBatchDetail.GradeID,
+            ISNULL(StockOrderBatchDetail.UseByDate, '1900-01-01'), ISNULL(StockOrderBatchDetail.MfgDate, '1900-01-01')) AS Batches
+    ON Batches.PrincipalID = WMS_ProdWHBatch.PrincipalID AND Batches.WarehouseID = WMS_ProdWHBatch.WarehouseID AND Batches.ProductID = WMS_ProdWHBatch.ProductID
+    AND Batches.SerialBatch = WMS_ProdWHBatch.Serial_Batch AND Batches.GradeID = WMS_ProdWHBatch.GradeID
+    AND Batches.UseByDate = ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') AND Batches.MfgDate = ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01')
+    UPDATE StockOrderLine SET QtyReceived = 0, SOHQtyReceived = 0 WHERE StockOrderID = @StockOrderID
+END
+GO
+-- Server queue, stock orders: the mirror of dbo.RollbackStockOrder's first part: what the order's lines and batch details order
+-- goes back on order, unless the order is in Exception.
+CREATE PROCEDURE [dbo].[ReApplyStockOrderOnOrder] @StockOrderID INT
+AS
+BEGIN
+    UPDATE WMS_ProdWH SET OnOrderQty = WMS_ProdWH.OnOrderQty + Lines.SOHQtyOrdered
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(StockOrderLine.SOHQtyOrdered) AS SOHQtyOrdered, StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID
+        FROM StockOrderLine INNER JOIN StockOrder ON StockOrder.ID = StockOrderLine.StockOrderID
+        WHERE StockOrder.ID = @StockOrderID
+        AND StockOrder.StatusID NOT IN (SELECT ID FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 5)
+        GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID) AS Lines
+    ON Lines.PrincipalID = WMS_ProdWH.PrincipalID AND Lines.WarehouseID = WMS_ProdWH.WarehouseID AND Lines.ProductID = WMS_ProdWH.ProductID
+    UPDATE WMS_ProdWHBatch SET OnOrderQty = WMS_ProdWHBatch.OnOrderQty + Batches.SOHQtyOrdered
+    FROM WMS_ProdWHBatch
+    INNER JOIN (SELECT SUM(StockOrderBatchDetail.SOHQtyOrdered) AS SOHQtyOrdered, StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID,
+            StockOrderBatchDetail.SerialBatch, StockOrderBatchDetail.GradeID, ISNULL(StockOrderBatchDetail.UseByDate, '1900-01-01') AS UseByDate,
+            ISNULL(StockOrderBatchDetail.MfgDate, '1900-01-01') AS MfgDate
+        FROM StockOrderBatchDetail INNER JOIN StockOrderLine ON StockOrderLine.ID = StockOrderBatchDetail.StockOrderLineID
+        INNER JOIN StockOrder ON StockOrder.ID = StockOrderLine.StockOrderID
+        WHERE StockOrder.ID = @StockOrderID
+        AND StockOrder.StatusID NOT IN (SELECT ID FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 5)
+        GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID, StockOrderBatchDetail.SerialBatch, StockOrderBatchDetail.GradeID,
+            ISNULL(StockOrderBatchDetail.UseByDate, '1900-01-01'), ISNULL(StockOrderBatchDetail.MfgDate, '1900-01-01')) AS Batches
+    ON Batches.PrincipalID = WMS_ProdWHBatch.PrincipalID AND Batches.WarehouseID = WMS_ProdWHBatch.WarehouseID AND Batches.ProductID = WMS_ProdWHBatch.ProductID
+    AND Batches.SerialBatch = WMS_ProdWHBatch.Serial_Batch AND Batches.GradeID = WMS_ProdWHBatch.GradeID
+    AND Batches.UseByDate = ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') AND Batches.MfgDate = ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01')
+END
+GO
+-- Server queue, stock orders: a scanned bin line of a stock order's receipt. With @StockOrderLineID 0 the product gets a new line on
+-- the order (in the unit @UOMID, a ProdAltUOM or its UOM, ordered @QtyOrdered). The batch detail keeps the serial or batch,
+-- grade, dates, bin, scan flag and what was ordered; what was received is held as scanned (PDAQtyReceived) when the whole receipt
+-- is rolled back to Entered (@IsReceiptAll 1), else it is received on the detail and its line, in stock units too.
+CREATE PROCEDURE [dbo].[SaveStockorderBinLine] @StockOrderID INT, @StockOrderLineID INT, @ProductID INT, @SerialBatch NVARCHAR(255),
+    @QtyReceived DECIMAL(18,6), @UOMID INT, @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME, @BinLocationID INT, @ScannedFlag INT,
+    @IsReceiptAll INT, @QtyOrdered DECIMAL(18,6)
+AS
+BEGIN
+    DECLARE @LineID INT
+    DECLARE @ProductUOMID INT
+    DECLARE @ConversionQty DECIMAL(18,6)
+    DECLARE @Received DECIMAL(18,6)
+    SET @LineID = @StockOrderLineID
+    SELECT @ProductUOMID = ID, @ConversionQty = ConversionQty FROM ProdAltUOM WHERE ProductID = @ProductID AND (UOMID = @UOMID OR ID = @UOMID)
+    IF @ProductUOMID IS NULL SET @ProductUOMID = @UOMID
+    IF @ConversionQty IS NULL OR @ConversionQty = 0 SET @ConversionQty = 1
+    SET @Received = CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived END
+    IF @LineID <= 0
+    BEGIN
+        INSERT INTO StockOrderLine (StockOrderID, ProductID, ProductUOMID, QtyOrdered, SOHQtyOrdered, OriginalDate, LineNumber)
+        VALUES (@StockOrderID, @ProductID, @ProductUOMID, @QtyOrdered, @QtyOrdered * @ConversionQty, GETDATE(),
+            CAST(ISNULL((SELECT COUNT(ID) FROM StockOrderLine WHERE StockOrderID = @StockOrderID), 0) + 1 AS NVARCHAR(50)))
+        SET @LineID = @@IDENTITY
+    END
+    UPDATE StockOrderLine SET QtyReceived = QtyReceived + @Received, SOHQtyReceived = SOHQtyReceived + @Received * @ConversionQty
+    WHERE ID = @LineID
+    INSERT INTO StockOrderBatchDetail (StockOrderID, StockOrderLineID, SerialBatch, UseByDate, MfgDate, GradeID, BinLocationID, ScannedFlag,
+        QtyOrdered, SOHQtyOrdered, QtyReceived, SOHQtyReceived, PDAQtyReceived)
+    VALUES (@StockOrderID, @LineID, ISNULL(@SerialBatch, ''), @UseByDate, @MfgDate, @GradeID, @BinLocationID, @ScannedFlag,
+        @QtyOrdered, @QtyOrdered * @ConversionQty, @Received, @Received * @ConversionQty, CASE WHEN @IsReceiptAll = 1 THEN @QtyReceived ELSE 0 END)
 END
 GO
 -- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
