@@ -3810,18 +3810,18 @@ CREATE TABLE [PurchaseOrderExtraCharges] (
     [ProductGroupID] INT NOT NULL DEFAULT 0
 )
 GO
--- The purchase order statuses (NumField1 holds ePurchaseOrderStatus).
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'ENT', 'Entered', 1)
+-- The purchase order statuses (NumField1 and Value hold ePurchaseOrderStatus: callers look them up by either).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'ENT', 'Entered', 1, '1')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 6)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 6, '6')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 4)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 4, '4')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 2)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 2, '2')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 3)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 3, '3')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 5)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 5, '5')
 GO
 
 CREATE TABLE [FML_BatchCardLine] (
@@ -10532,9 +10532,9 @@ BEGIN
 END
 GO
 -- Sales orders: a despatched order whose destination is one of the company's warehouses (WMS_Warehouse.SenderReceiverID) gets,
--- once, a stock-transfer purchase order into that warehouse (PURCHASE_ORDER_TYPE 3, status Entered) that carries its number,
--- SalesOrderID, instructions and notes, from the selling warehouse and for the customer's principal, with a line for each shipped
--- line at its price; the lines go on order in the receiving warehouse. Credit notes and orders to other destinations get none.
+-- once, an in-transit stock-transfer purchase order into that warehouse (PURCHASE_ORDER_TYPE 10, status Entered) that carries its
+-- number, SalesOrderID, instructions and notes, from the selling warehouse and for the customer's principal, with a line for each
+-- shipped line at its price; the lines are in transit to the receiving warehouse. Credit notes and orders to other destinations get none.
 CREATE PROCEDURE [dbo].[CreateReplenishPurchaseOrder] @SalesOrderID INT
 AS
 BEGIN
@@ -10554,7 +10554,7 @@ BEGIN
     SELECT SalesOrder.OrderNo, SalesOrder.BackOrderNo, @PrincipalID,
         ISNULL((SELECT Seller.SenderReceiverID FROM WMS_Warehouse AS Seller WHERE Seller.ID = SalesOrder.WarehouseID), 0), @WarehouseID,
         GETDATE(), GETDATE(), GETDATE(), GETDATE(), SalesOrder.OrderNo,
-        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_TYPE' AND NumField1 = 3), 0),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_TYPE' AND NumField1 = 10), 0),
         ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0),
         SalesOrder.ID, SalesOrder.Instructions, SalesOrder.Notes, SalesOrder.TotalCartons, SalesOrder.CurrencyID, 1, 1
     FROM SalesOrder
@@ -10576,7 +10576,7 @@ BEGIN
     SET LocalSubTotal = SubTotal, LocalTax = Tax, LocalTotalAmount = TotalAmount
     WHERE ID = @PurchaseOrderID
     UPDATE WMS_ProdWH
-    SET OnOrderQty = OnOrderQty + ISNULL((SELECT SUM(PurchaseOrderLine.SOHQtyOrdered) FROM PurchaseOrderLine
+    SET InTransitQty = InTransitQty + ISNULL((SELECT SUM(PurchaseOrderLine.SOHQtyOrdered) FROM PurchaseOrderLine
                                           WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID AND PurchaseOrderLine.ProductID = WMS_ProdWH.ProductID), 0)
     WHERE WMS_ProdWH.WarehouseID = @WarehouseID AND WMS_ProdWH.PrincipalID = @PrincipalID
     AND WMS_ProdWH.ProductID IN (SELECT ProductID FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID)
@@ -12213,14 +12213,15 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCH
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'CAN', 'Cancelled', 5)
 GO
--- The purchase order types that the code knows by number (NumField1 holds ePurchaseOrderType).
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'SUNDRY', 'Sundry order', 1)
+-- The purchase order types that the code knows by number (NumField1 and Value hold ePurchaseOrderType: the in-transit stock
+-- transfer is 10, which the order lines look up by Value).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_TYPE', 'SUNDRY', 'Sundry order', 1, '1')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'INDENT', 'Indent', 2)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_TYPE', 'INDENT', 'Indent', 2, '2')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'TRANSFER', 'Stock transfer', 3)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_TYPE', 'TRANSFER', 'Stock transfer', 10, '10')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4, '4')
 GO
 -- Stored statements of purchase orders: an order's lines (the caller appends ORDER BY Order_By), its batches and its extra charges.
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product].[ShortDescription], '''') AS [ProductShortDesc], '''' AS [ManufactJobCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')

@@ -77,7 +77,8 @@ Public Class clsPurchaseOrderBulk
 
             strSQL &= "DECLARE @OrderNo as nvarchar(20)" & vbNewLine
             strSQL &= "SET @OrderNo = (" & clsCommonFunctions.GenerateNumber("PURCHASE_ORDER", typConnection, , , True) & ")" & vbNewLine
-            strSQL &= clsPurchaseOrder.GetSQL_Insert_PurchaseOrder(typPurchaseOrder, typConnection, "@OrderNo")
+            strSQL &= clsPurchaseOrder.GetSQL_Insert_PurchaseOrder(typPurchaseOrder, typConnection) & vbNewLine
+            strSQL &= "UPDATE PurchaseOrder SET OrderNo = @OrderNo WHERE ID = @@IDENTITY"
 
             InsertPurchaseOrderHeader = typConnection.dbcConnector.ExecTransaction(strSQL)
 
@@ -99,7 +100,7 @@ Public Class clsPurchaseOrderBulk
             Dim blResult As Boolean, strSQL As String = ""
 
             ' 07 Sept 2011 - We need to rollback first so that inserting an order line will reapply the commitment
-            strSQL = clsPurchaseOrderLine.GetSQL_RollbackPurchaseOrderLines(typPurchaseOrder.ID, typPurchaseOrder._OrigStatusID, typPurchaseOrder.OrderTypeID, typConnection) & vbNewLine
+            strSQL = clsPurchaseOrderLine.GetSQL_RollbackPurchaseOrderLines(typPurchaseOrder.ID, typPurchaseOrder._OrigStatusID, typPurchaseOrder.OrderTypeID, typConnection, True) & vbNewLine
 
             With typPurchaseOrder
 
@@ -492,7 +493,7 @@ Public Class clsPurchaseOrderBulk
                             ' Commitments for the order are removed before the delete and re-added
                             ' afterwards, so the remaining lines are counted and the deleted line
                             ' is not.
-                            strSQL = clsPurchaseOrderLine.GetSQL_RollbackPurchaseOrderLines(.PurchaseOrderID, ._UOMID, ._OrderTypeID, typConnection) & vbNewLine
+                            strSQL = clsPurchaseOrderLine.GetSQL_RollbackPurchaseOrderLines(.PurchaseOrderID, ._UOMID, ._OrderTypeID, typConnection, True) & vbNewLine
                             strSQL = strSQL & "DELETE FROM PurchaseOrderBatchDetail WHERE PurchaseOrderLineID = " & .ID & vbNewLine
                             strSQL = strSQL & "DELETE FROM PurchaseOrderLine WHERE ID = " & .ID
 

@@ -303,4 +303,68 @@ Public Class PurchasingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BulkEditOfALockedOrderChangesItsLinesAndWhatIsOnOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        Assert.Equal("PO0001-00", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        LockForBulkEdit(typConnection, typOrder.ID)
+        Dim typEdit As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrderDetails(typOrder.ID, typConnection)
+        ' The line goes from 3 cartons to 5, and a new order of 1 carton is added.
+        typEdit.PurchaseOrderLines(0).QtyOrdered = 5
+        typEdit.PurchaseOrderLines(0).SOHQtyOrdered = 60
+        typEdit.PurchaseOrderLines(0).LineExtendedCost = 12.5
+        typEdit.PurchaseOrderLines(0).LocalExtendedCost = 12.5
+        Dim typNew As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        typNew.PurchaseOrderLines(0).QtyOrdered = 1
+        typNew.PurchaseOrderLines(0).SOHQtyOrdered = 12
+
+        Assert.True(clsPurchaseOrderBulk.SaveBulkDetails(New List(Of cls_PurchaseOrder) From {typEdit, typNew}, New List(Of cls_PurchaseOrderLine), typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal("PO0002", clsPurchaseOrder.GetPurchaseOrder(typNew.ID, typConnection, True).OrderNo)
+        Assert.Equal(12.5D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SubTotal] FROM [PurchaseOrder] WHERE [ID] = " & typOrder.ID).Tables(0).Rows(0)(0)))
+        ' 5 and 1 cartons of 12 are on order.
+        Assert.Equal(72D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [OnOrderQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lProductID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub LineDeletedFromABulkEditTakesOnlyItsOwnBatchesAndCommitment()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        typOrder.PurchaseOrderLines = {typOrder.PurchaseOrderLines(0), New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 2, .UnitCost = 2.5, .LineExtendedCost = 5, .LocalExtendedCost = 5}}
+        Assert.Equal("PO0001-00", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        Dim lstLines As List(Of Long) = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [PurchaseOrderLine] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToList()
+        For Each lLineID In lstLines
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrderBatchDetail] ([PurchaseOrderID], [PurchaseOrderLineID], [SerialBatch]) VALUES (@OrderID, @LineID, @Batch)",
+                                                           New Hashtable From {{"@OrderID", typOrder.ID}, {"@LineID", lLineID}, {"@Batch", "B" & lLineID}}))
+        Next
+        LockForBulkEdit(typConnection, typOrder.ID)
+        Dim typEdit As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrderDetails(typOrder.ID, typConnection)
+        Dim typLine As cls_PurchaseOrderLine = typEdit.PurchaseOrderLines.First(Function(l) l.ID = lstLines(0))
+        typEdit.PurchaseOrderLines = typEdit.PurchaseOrderLines.Where(Function(l) l.ID <> lstLines(0)).ToArray()
+
+        Assert.True(clsPurchaseOrderBulk.SaveBulkDetails(New List(Of cls_PurchaseOrder) From {typEdit}, New List(Of cls_PurchaseOrderLine) From {typLine}, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal({"B" & lstLines(1)}, typConnection.dbcConnector.GetDataSet("SELECT [SerialBatch] FROM [PurchaseOrderBatchDetail]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray())
+        ' The order's remaining line, 2 cartons of 12, stays on order.
+        Assert.Equal(24D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [OnOrderQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lProductID).Tables(0).Rows(0)(0)))
+        Assert.Equal(5D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SubTotal] FROM [PurchaseOrder] WHERE [ID] = " & typOrder.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The RECORD_LOCK_TYPE of purchase orders, and purchase order 1 locked by user 1 as a bulk edit holds it.</summary>
+    Private Shared Sub LockForBulkEdit(typConnection As clsConnectionVars, lOrderID As Long)
+        TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "PURCHASE_ORDER", CInt(eRecordLockType.PurchaseOrder))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')"))
+        typConnection.chlHandler.UserID = CInt(typConnection.dbcConnector.Identity)
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.PurchaseOrder, lOrderID, typConnection, "PO0001"))
+    End Sub
+
 End Class

@@ -70,7 +70,7 @@ Public Class SalesDespatchTests
         Assert.Equal(lBatchBinID, CLng(rowDetail("ProdWHBatchBinID")))
         Assert.Equal(60D, CDec(rowDetail("SOHQtyShipped")))
         Assert.Equal(40D, CDec(Scalar(typConnection, "SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID)))
-        ' The stock goes on order in NORTH on a purchase order that carries the sales order's number.
+        ' The stock is in transit to NORTH on a purchase order that carries the sales order's number.
         Dim typReplenish As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrder("WHERE SalesOrderID = " & typOrder.ID, typConnection, True)
         Assert.Equal(lNorthID, typReplenish.WarehouseID)
         Assert.Equal("SO0001", typReplenish.OrderNo)
