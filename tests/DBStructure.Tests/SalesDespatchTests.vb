@@ -41,9 +41,9 @@ Public Class SalesDespatchTests
         Return lProductID
     End Function
 
-    ''' <summary>A saved sales order of customer 12 from warehouse 4 to destination 77: iCartons cartons of the product at 2.50.</summary>
-    Private Shared Function SaveOrder(ByVal typConnection As clsConnectionVars, ByVal lProductID As Long, ByVal lCartonID As Long, ByVal iCartons As Integer) As cls_SalesOrder
-        Dim typOrder As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4, .DestinationID = 77,
+    ''' <summary>A saved sales order of customer 12 from warehouse 4 to destination 77: iCartons cartons of the product at 2.50, with the financial status given.</summary>
+    Private Shared Function SaveOrder(ByVal typConnection As clsConnectionVars, ByVal lProductID As Long, ByVal lCartonID As Long, ByVal iCartons As Integer, Optional ByVal lFinancialStatusID As Long = 0) As cls_SalesOrder
+        Dim typOrder As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4, .DestinationID = 77, .FinancialStatusID = lFinancialStatusID,
                                                  .OperationalStatusID = clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Entered, typConnection),
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
         typOrder.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = iCartons,
@@ -105,6 +105,35 @@ Public Class SalesDespatchTests
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "SO0001.pdf"), 0, 4))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReversedDespatchPutsTheStockBackAndPricesTheOrderFromNothingShipped()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        ' The financial statuses are looked up by their Value; a cancelled order is not reversed.
+        Dim sStatus As String = "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('SALES_ORDER_FINANCIAL_STATUS', @Code, @Code, @Status, @Status)"
+        Dim lPricedID As Long = Insert(typConnection, sStatus, New Hashtable From {{"@Code", "PRI"}, {"@Status", CInt(eSalesOrdFinancialStatus.Priced)}})
+        Insert(typConnection, sStatus, New Hashtable From {{"@Code", "CAN"}, {"@Status", CInt(eSalesOrdFinancialStatus.Cancelled)}})
+        Dim typOrder As cls_SalesOrder = SaveOrder(typConnection, lProductID, lCartonID, 5, lPricedID)
+        Dim bPicked As Boolean
+        Assert.True(clsSalesOrderAutoDespatch.DespatchSalesOrder(typOrder.ID, True, typConnection, bPicked), typConnection.chlHandler.GetMessageHistory())
+        Dim lBinID As Long = CLng(Scalar(typConnection, "SELECT [BinLocationID] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID))
+        Dim bEditOrder As Boolean
+
+        Assert.True(clsSalesOrder.ReverseSalesOrder(typOrder.ID, lPricedID, bEditOrder, lBinID, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' Every line was shipped in full, so the order needs no editing before it is shipped again.
+        Assert.False(bEditOrder)
+        Assert.Equal(clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Entered, typConnection), clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).OperationalStatusID)
+        Assert.Equal(100D, CDec(Scalar(typConnection, "SELECT SUM([SOHQty]) FROM [WMS_ProdWHBatchBin] WHERE [ProductID] = " & lProductID)))
+        ' Nothing is shipped now, so the line and the order are worth nothing until it is shipped again.
+        Dim rowLine As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [QtyShipped], [LineExtension], [LineTotal] FROM [SalesOrderLine]").Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(0D, CDec(rowLine("QtyShipped")))
+        Assert.Equal(0D, CDec(rowLine("LineTotal")))
+        Assert.Equal(0D, CDec(Scalar(typConnection, "SELECT [TotalAmount] FROM [SalesOrder] WHERE [ID] = " & typOrder.ID)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

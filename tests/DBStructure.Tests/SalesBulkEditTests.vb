@@ -1,0 +1,63 @@
+''' <summary>Sales orders edited in bulk (clsSalesOrderBulk): changed and deleted lines of a locked order and a new order, on the stand-in database.</summary>
+Public Class SalesBulkEditTests
+
+    ''' <summary>
+    ''' A connection with automatic geocoding off, sales order numbering, the Entered status, the sales order record lock type, a
+    ''' user, and product 31 in warehouse 4 (500 on hand) with its carton of 12 (returns the carton's ProdAltUOM ID).
+    ''' </summary>
+    Private Shared Function ConnectWithStock(ByRef lCartonID As Long, ByRef lEnteredID As Long) As clsConnectionVars
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        With typConnection.dbcConnector
+            Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
+            Assert.True(.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
+                                 New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}))
+            TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
+            lEnteredID = TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Entered", eSalesOrdPhysicalStatus.Entered)
+            Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
+            TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "SALES_ORDER", eRecordLockType.SalesOrder)
+            Assert.True(.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')"))
+            typConnection.chlHandler.UserID = CInt(.Identity)
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, 31, 4, 500)"))
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [Description], [ConversionQty]) VALUES (31, 'Carton', 12)"))
+            lCartonID = .Identity
+        End With
+        Return typConnection
+    End Function
+
+    ''' <summary>A new sales order of customer 12 from warehouse 4 with a line of product 31 for each number of cartons given.</summary>
+    Private Shared Function NewSalesOrder(ByVal lStatusID As Long, ByVal lCartonID As Long, ParamArray iCartons() As Integer) As cls_SalesOrder
+        Dim typOrder As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4, .OperationalStatusID = lStatusID,
+                                                 .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
+        typOrder.SalesOrderLines = iCartons.Select(Function(iQty, i) New cls_SalesOrderLine With {.LineNumber = CStr(i + 1), .ProductID = 31, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = iQty,
+                                                                                                 .SOHQuantity = iQty * 12, .ProductUOMID = lCartonID, ._UOMConvQty = 12, .UnitPrice = 2.5, .LineExtension = iQty * 2.5D}).ToArray()
+        Return typOrder
+    End Function
+
+    <Fact>
+    Public Sub BulkEditOfALockedOrderChangesAndDeletesItsLinesAndAddsANewOrder()
+        Dim lCartonID, lEnteredID As Long
+        Dim typConnection As clsConnectionVars = ConnectWithStock(lCartonID, lEnteredID)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(lEnteredID, lCartonID, 5, 2)
+        Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, typOrder.ID, typConnection, "SO0001"))
+        Dim typEdit As cls_SalesOrder = clsSalesOrder.GetSalesOrderDetail(typOrder.ID, typConnection)
+        ' The first line goes from 5 cartons to 3 and the second is deleted; a new order of 1 carton is added.
+        Dim typDeleted As cls_SalesOrderLine = typEdit.SalesOrderLines(1)
+        typEdit.SalesOrderLines = {typEdit.SalesOrderLines(0)}
+        typEdit.SalesOrderLines(0).QtyOrdered = 3
+        typEdit.SalesOrderLines(0).SOHQuantity = 36
+        typEdit.SalesOrderLines(0).LineExtension = 7.5D
+        Dim typNew As cls_SalesOrder = NewSalesOrder(lEnteredID, lCartonID, 1)
+
+        Assert.True(clsSalesOrderBulk.SaveBulkDetails(New List(Of cls_SalesOrder) From {typEdit, typNew}, New List(Of cls_SalesOrderLine) From {typDeleted}, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal("SO0002", clsSalesOrder.GetSalesOrder(typNew.ID, typConnection, True).OrderNo)
+        Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [QtyOrdered] FROM [SalesOrderLine] WHERE [SalesOrderID] = " & typOrder.ID)
+        Assert.Equal({3D}, dtsLines.Tables(0).Rows.Cast(Of DataRow).Select(Function(rowLine) CDec(rowLine(0))).ToArray())
+        Assert.Equal(7.5D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SubTotal] FROM [SalesOrder] WHERE [ID] = " & typOrder.ID).Tables(0).Rows(0)(0)))
+        ' 3 and 1 cartons of 12 are committed.
+        Assert.Equal(48D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWH]").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
