@@ -21,7 +21,7 @@ Public Class clsPOSTerminalGroupScreen
             ' An error from the emptiness check is reported, and the caller gets a new object with
             ' default values.
             If iReturnValue <> DBConnector.TrueFalseErrorType.Error Then
-                If iReturnValue = DBConnector.TrueFalseErrorType.True Then
+                If iReturnValue = DBConnector.TrueFalseErrorType.False Then
                     'It's not empty, so proceed
                     With dtsDataset.Tables(0).Rows(iRow)
                         Populate_POSTerminalGroupScreen.ID = CType(.Item("ID"), Long)
@@ -58,7 +58,7 @@ Public Class clsPOSTerminalGroupScreen
             'Make sure it's not empty
             iReturnValue = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
             If iReturnValue <> DBConnector.TrueFalseErrorType.Error Then
-                If iReturnValue = DBConnector.TrueFalseErrorType.True Then
+                If iReturnValue = DBConnector.TrueFalseErrorType.False Then
                     'It's not empty, so proceed
                     For Each row As DataRow In dtsDataset.Tables(0).Rows
                         Dim typPOSTerminalGroupScreen As cls_POSTerminalGroupScreen = New cls_POSTerminalGroupScreen
