@@ -1,4 +1,4 @@
-''' <summary>What a sales order looks up for its customer: the customer's own product codes and the delivery area of a suburb, on the stand-in database.</summary>
+''' <summary>What a sales order looks up for its customer: the customer's own product codes, suburbs and postcodes with their delivery areas, and the warehouse's recently ordered products, on the stand-in database.</summary>
 Public Class CustomerLookupTests
 
     <Fact>
@@ -34,6 +34,49 @@ Public Class CustomerLookupTests
         Assert.Equal(9L, typOwn.PickupDeliveryAreaID)
         Assert.True(typOwn._IsDebtorOverride)
         Assert.True(clsPostcodeToDeliveryArea.IsExistingPostCodeToDeliveryArea("Harbour", "2000", 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PostcodeIsSavedOnceAndFoundBySuburbOrCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typPostcode As New cls_Postcode With {.Postcode = "2000", .Suburb = "Harbour", .State = "NSW"}
+        Assert.True(clsPostcode.InsertPostcode(typPostcode, typConnection))
+        Assert.True(clsPostcode.InsertPostcode(New cls_Postcode With {.Postcode = "2001", .Suburb = "Harbour Hill", .State = "NSW"}, typConnection))
+
+        ' The same suburb, postcode and state again counts as existing.
+        Assert.True(clsPostcode.IsExistingPostCode(New cls_Postcode With {.Postcode = "2000", .Suburb = "Harbour", .State = "NSW"}, typConnection))
+        Dim lID As Long
+        Dim sSuburb As String = ""
+        Dim sPostcode As String = "2001"
+        Assert.True(New clsSuburbPostcode().GetDetails(lID, sSuburb, sPostcode, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal("Harbour Hill", sSuburb)
+        Assert.Equal("2001", clsPostcode.GetPostcode(lID, typConnection).Postcode)
+        ' A suburb typed in part matches both; typed in full with its postcode it is one, completed from the table.
+        Dim sTest1 As String = "Harb"
+        Assert.False(clsPostcode.SuburbPcodeUniqueInTable(sTest1, "", "", 0, False, typConnection))
+        sTest1 = "harbour"
+        Dim sTest2 As String = "2000"
+        Dim sTest3 As String = ""
+        Dim lExistID As Long
+        Assert.True(clsPostcode.SuburbPcodeUniqueInTable(sTest1, sTest2, sTest3, 0, True, typConnection, lExistID))
+        Assert.Equal("NSW", sTest3)
+        Assert.Equal("Harbour", clsPostcode.GetPostcode(lExistID, typConnection).Suburb)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RecentlyOrderedProductsAreListedForTheirWarehouseUntilRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each lProductID As Long In {31, 32}
+            Assert.True(clsRecentOrderedProd.InsertWMS_RecentOrderedProd(New cls_WMS_RecentOrderedProd With {.ProductID = lProductID, .WarehouseID = 4}, typConnection))
+        Next
+        Assert.True(clsRecentOrderedProd.InsertWMS_RecentOrderedProd(New cls_WMS_RecentOrderedProd With {.ProductID = 33, .WarehouseID = 5}, typConnection))
+
+        Assert.Equal({31L, 32L}, clsRecentOrderedProd.GetRecentlyOrderedProducts(4, typConnection).Select(Function(p) p.ProductID).OrderBy(Function(l) l).ToArray())
+        Assert.True(clsRecentOrderedProd.DeleteProducts(New List(Of Long) From {31, 33}, 4, typConnection))
+        Assert.Equal({32L}, clsRecentOrderedProd.GetRecentlyOrderedProducts(4, typConnection).Select(Function(p) p.ProductID).ToArray())
+        Assert.Single(clsRecentOrderedProd.GetRecentlyOrderedProducts(5, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

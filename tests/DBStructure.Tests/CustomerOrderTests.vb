@@ -1,4 +1,4 @@
-''' <summary>Customer orders (the warehouse's sales orders): saving an order with its lines and its stock commitment, on the stand-in database.</summary>
+''' <summary>Customer orders (the warehouse's sales orders): saving an order with its lines and its stock commitment, its shipment details, and the exceptions its import left, on the stand-in database.</summary>
 Public Class CustomerOrderTests
 
     ''' <summary>The AUTO_NUMBER parameter CUSTOMER_ORDER that numbers customer orders: table, column, prefix, digits and starting number.</summary>
@@ -122,6 +122,30 @@ Public Class CustomerOrderTests
         Assert.Equal(lPalletID, typDetail.PackageTypeID)
         Assert.Equal(241D, typDetail.TotalWeight)
         Assert.Equal(3.6D, typDetail.Volume)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ImportExceptionsOfAnOrderAreKeptUntilCleared()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lAddressTypeID As Long = TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_IMPORT_EXCEPTION_TYPE", "RECEIVER_ADDRESS_EXCEPTION", 0)
+        Dim lProductTypeID As Long = TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_IMPORT_EXCEPTION_TYPE", "PRODUCT_EXCEPTION", 0)
+        Dim typOrder As New cls_CustomerOrder With {.ID = 7}
+        typOrder.CustomerOrderImportExceptions.Add(New cls_CustomerOrderImportExceptions With {.RawDataLine = "7;;Harbour", .ErrorMessage = "Street missing", .FileName = "orders.csv", .LogWhen = New Date(2026, 7, 1), .CustomerOrderImportExceptionTypeID = lAddressTypeID})
+        typOrder.CustomerOrderImportExceptions.Add(New cls_CustomerOrderImportExceptions With {.RawDataLine = "7;X9", .ErrorMessage = "Unknown product", .FileName = "orders.csv", .LogWhen = New Date(2026, 7, 1), .CustomerOrderImportExceptionTypeID = lProductTypeID})
+
+        clsCustomerOrderImportException.SaveCustomerOrderImportExceptions(typOrder, typConnection)
+
+        Assert.True(clsCustomerOrderImportException.IsExistExceptions(7, typConnection))
+        Assert.True(clsCustomerOrderImportException.IsExistAddressExceptions(7, typConnection))
+        Assert.False(clsCustomerOrderImportException.IsExistExceptions(8, typConnection))
+        Dim typRead As New cls_CustomerOrder With {.ID = 7}
+        clsCustomerOrderImportException.PopulateAllCustomerOrderImportExceptions(typConnection, typRead)
+        Assert.Equal({"Street missing", "Unknown product"}, typRead.CustomerOrderImportExceptions.Select(Function(e) e.ErrorMessage).OrderBy(Function(m) m).ToArray())
+        ' Once cleared the order has none outstanding.
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsCustomerOrderImportException.GetSQL_Update_CustomerOrderImportExceptions_ClearAllByCustomerOrderID(7, typConnection)))
+        Assert.False(clsCustomerOrderImportException.IsExistExceptions(7, typConnection))
+        Assert.False(clsCustomerOrderImportException.IsExistAddressExceptions(7, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
