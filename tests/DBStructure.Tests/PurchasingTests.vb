@@ -359,6 +359,30 @@ Public Class PurchasingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub OrderIsSavedWithItsLabTestsAndTheAnswersOfItsBatches()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        typOrder.PurchaseOrderLines(0).PurchaseOrderLabTest.Add(New cls_PurchaseOrderLabTest With {.TestID = lProductID, .QtyOrdered = 1, .UnitCost = 40, .ExtCost = 40, .LineTotal = 40, .Notes = "Moisture"})
+        Dim typBatch As New cls_PurchaseOrderBatchDetail With {.SerialBatch = "B7", .QtyOrdered = 3}
+        typBatch.PurchaseOrderAnswers.Add(New cls_PurchaseOrderAnswer With {.QuestionID = 5, .NumericAnswer = 12.5, .TextAnswer = "Dry"})
+        typOrder.PurchaseOrderLines(0).BatchDetailLines.Add(typBatch)
+
+        Assert.Equal("PO0001-00", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+
+        Dim rowTest As DataRowView = clsPurchaseOrderLabTest.GetPurchaseOrderLabTestLines(typOrder.ID, typConnection).Cast(Of DataRowView).Single()
+        Assert.Equal("Moisture", rowTest("Notes").ToString())
+        Assert.Equal("WIDGET", rowTest("TestCode").ToString())
+        Dim rowAnswer As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [PurchaseOrderID], [PurchaseOrderBatchDetailID], [TextAnswer] FROM [PurchaseOrderAnswer]").Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(typOrder.ID, CLng(rowAnswer("PurchaseOrderID")))
+        Assert.Equal(CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [PurchaseOrderBatchDetail]").Tables(0).Rows(0)(0)), CLng(rowAnswer("PurchaseOrderBatchDetailID")))
+        Assert.Equal("Dry", rowAnswer("TextAnswer").ToString())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>The RECORD_LOCK_TYPE of purchase orders, and purchase order 1 locked by user 1 as a bulk edit holds it.</summary>
     Private Shared Sub LockForBulkEdit(typConnection As clsConnectionVars, lOrderID As Long)
         TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "PURCHASE_ORDER", CInt(eRecordLockType.PurchaseOrder))

@@ -1,5 +1,5 @@
-''' <summary>Sales orders edited in bulk (clsSalesOrderBulk): changed and deleted lines of a locked order and a new order, on the stand-in database.</summary>
-Public Class SalesBulkEditTests
+''' <summary>Sales orders: their extra charges, and orders edited in bulk (clsSalesOrderBulk: changed and deleted lines of a locked order and a new order), on the stand-in database.</summary>
+Public Class SalesOrderTests
 
     ''' <summary>
     ''' A connection with automatic geocoding off, sales order numbering, the Entered status, the sales order record lock type, a
@@ -57,6 +57,32 @@ Public Class SalesBulkEditTests
         Assert.Equal(7.5D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SubTotal] FROM [SalesOrder] WHERE [ID] = " & typOrder.ID).Tables(0).Rows(0)(0)))
         ' 3 and 1 cartons of 12 are committed.
         Assert.Equal(48D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWH]").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OrderIsSavedWithItsExtraChargesAndReadBackWithTheirCodes()
+        Dim lCartonID, lEnteredID As Long
+        Dim typConnection As clsConnectionVars = ConnectWithStock(lCartonID, lEnteredID)
+        ' A freight charge: its charge type (NumField3) is a cost (FlagField1) of freight (FlagField2).
+        Dim lFreightTypeID As Long = TestDatabase.AddParam(typConnection, "EXTRA_CHARGE_TYPE", "FRT", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [FlagField1] = 1, [FlagField2] = 1 WHERE [ID] = " & lFreightTypeID))
+        Dim lFreightID As Long = TestDatabase.AddParam(typConnection, "SALES_EXTRA_CHARGE", "FREIGHT", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField3] = " & lFreightTypeID & " WHERE [ID] = " & lFreightID))
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(lEnteredID, lCartonID, 2)
+        typOrder.SalesOrderExtraCharges = {New cls_SalesOrderExtraCharge With {.ChargeID = lFreightID, .ChargeTotal = 15, .LocalChargeTotal = 15, .Tax = 1.5}}
+        typOrder.TotalExtraCharges = 15
+
+        Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+
+        Dim typRead As New cls_SalesOrder With {.ID = typOrder.ID}
+        clsSalesOrderExtraCharge.GetSalesOrderExtraCharges(typRead, typConnection)
+        Dim typCharge As cls_SalesOrderExtraCharge = typRead.SalesOrderExtraCharges.Single()
+        Assert.Equal("FREIGHT", typCharge._ChargeCode)
+        Assert.Equal(15.0, typCharge.ChargeTotal)
+        Assert.Equal(DBConnector.YesNoType.Yes, typCharge._IsFreight)
+        ' The order's freight cost charges are found by their charge type.
+        Assert.Single(typConnection.dbcConnector.GetDataSet(clsSalesOrderExtraCharge.GetSQL_SalesOrderExtraCharge(typConnection, "WHERE SalesOrderID = " & typOrder.ID, "Freight_Cost")).Tables(0).Rows)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
