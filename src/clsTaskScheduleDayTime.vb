@@ -663,13 +663,13 @@ Public Class clsTaskScheduleDayTime
                 ' on a month.
                 Dim dt As Date = GetNextTriggerFromDate(New Date(iYear, iMonth, Math.Min(typDOM.SchedDay, Date.DaysInMonth(iYear, iMonth))), typDOM, False, typConnection)
 
-                If iDay < dt.Day Then   'Scheduled day already passed this month
+                If dt.Day < dtBASEDate.Day Then   'Scheduled day already passed this month
                     iMonth = dtBASEDate.Month + 1
-                ElseIf iDay = dt.Day Then
+                ElseIf dt.Day = dtBASEDate.Day Then
                     ' The date part is a placeholder on day 1. Only the TimeFrom hours and minutes
                     ' matter here, through TimeOfDay.
                     Dim d As New Date(iYear, iMonth, 1, typDOM.GetTimeFromHours(typConnection), typDOM.GetTimeFromMinutes(typConnection), 0)
-                    If dt.TimeOfDay > d.TimeOfDay Then   'scheduled time already passed today
+                    If dtBASEDate.TimeOfDay > d.TimeOfDay Then   'scheduled time already passed today
                         iMonth = dtBASEDate.Month + 1
                     End If
                 End If

@@ -322,7 +322,7 @@ Public Class clsTaskScheduleGroups
         GetTaskScheduleGroups = New cls_TaskScheduleGroups
         Try
             GetTaskScheduleGroups = GetTaskScheduleGroups( _
-                    sSearchClause:=" WHERE [ID] = " & lTaskScheduleGroupsID, _
+                    sSearchClause:=" WHERE [TaskScheduleGroups].[ID] = " & lTaskScheduleGroupsID, _
                     typConnection:=typConnection)
 
         Catch ex As Exception

@@ -370,7 +370,7 @@ Public Class clsThirdPartyDocumentLine
         Try
             Dim sSQL As String = ""
 
-            bCompleted = typConnection.dbcConnector.ExecTransaction(sSQL)
+            bCompleted = True
 
             If Not bCompleted Then
                 Return False
