@@ -13056,4 +13056,54 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMER
     'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[Consignment_Date], C.[CustomerReference], C.[SenderName], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
     'Consignment mail merge')
 GO
+-- The remaining mail-merge statements. Most types' runs append " WHERE [ID] = <document>", so these select from a
+-- derived table: a creditor payment's remittance advice, a creditor invoice and a subcontractor payment (each with its
+-- creditor), a pre-delivery confirmation and a consignment's pre-delivery booking (with the sender or receiver), a sales
+-- quote (also its pro-forma invoice) with its customer or prospect, a sales order's pro-forma invoice, a stock order, a
+-- cancelled customer order, a consignment for its pickup notice and in-transit alerts, and a manifest whose consignments
+-- were not scanned. A pallet load's run appends " WHERE [WMS_PalletLoad].[ID] = <load>" and fills the company fields; a
+-- consignment's proof of delivery fills %ConsignmentID%; the consignment invoice summary takes the invoice's path.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_REMITTANCE',
+    'SELECT * FROM (SELECT P.[ID], P.[PaymentNo], P.[PaymentDate], P.[PaymentReference], P.[TotalAmount], ISNULL(C.[Code], '''') AS [CreditorCode], ISNULL(C.[Name], '''') AS [CreditorName] FROM [FMS_CreditorPaymentsHeader] P LEFT JOIN [Creditor] C ON C.[ID] = P.[CreditorID]) AS [FMS_CreditorPaymentsHeader]',
+    'Remittance advice mail merge'),
+    ('MAILMERGE_CREDITOR_INVOICE',
+    'SELECT * FROM (SELECT I.[ID], I.[InvoiceNo], I.[InvoiceRef], I.[Reference], I.[InvoiceDate], I.[DueDate], I.[GrossAmount], I.[TaxAmount], I.[NettAmount], ISNULL(C.[Code], '''') AS [CreditorCode], ISNULL(C.[Name], '''') AS [CreditorName] FROM [FMS_CreditorInvoice] I LEFT JOIN [Creditor] C ON C.[ID] = I.[CreditorID]) AS [FMS_CreditorInvoice]',
+    'Creditor invoice mail merge'),
+    ('MAILMERGE_SUBCONTRACTOR_PAYMENT',
+    'SELECT * FROM (SELECT S.[ID], S.[PaymentNo], S.[PaymentDate], S.[TotalDeliveryHours], S.[TotalPickupHours], S.[NetAmount], S.[TotalTax], S.[TotalAmount], ISNULL(C.[Code], '''') AS [SubcontractorCode], ISNULL(C.[Name], '''') AS [SubcontractorName] FROM [SubcontractorPaymentHeader] S LEFT JOIN [TMS_Subcontractor] T ON T.[ID] = S.[SubcontractorID] LEFT JOIN [Creditor] C ON C.[ID] = T.[CreditorID]) AS [SubcontractorPaymentHeader]',
+    'Subcontractor payment mail merge'),
+    ('MAILMERGE_PRE_DELIVERY_CONFIRMATION',
+    'SELECT * FROM (SELECT PD.[ID], PD.[ConsignmentDeliveryDate], PD.[ManifestStartDate], PD.[ManifestFinishDate], PD.[BookedWith], ISNULL(M.[ManifestNumber], '''') AS [ManifestNumber], ISNULL(SR.[Code], '''') AS [ReceiverCode], ISNULL(SR.[Name], '''') AS [ReceiverName] FROM [TMS_PreDeliveryConfirmation] PD LEFT JOIN [TMS_Manifest] M ON M.[ID] = PD.[ManifestID] LEFT JOIN [SenderReceiver] SR ON SR.[ID] = PD.[SenderReceiverID]) AS [TMS_PreDeliveryConfirmation]',
+    'Pre-delivery confirmation mail merge'),
+    ('MAILMERGE_CONSIGNMENT_PRE_DELIVERY',
+    'SELECT * FROM (SELECT PD.[ID], PD.[BookinDate], PD.[BookedWith], ISNULL(SR.[Code], '''') AS [ReceiverCode], ISNULL(SR.[Name], '''') AS [ReceiverName] FROM [TMS_CNPreDelivery] PD LEFT JOIN [SenderReceiver] SR ON SR.[ID] = PD.[SenderReceiverID]) AS [TMS_CNPreDelivery]',
+    'Consignment pre-delivery mail merge'),
+    ('MAILMERGE_SALES_QUOTE',
+    'SELECT * FROM (SELECT Q.[ID], Q.[OrderNo], Q.[OrderDate], Q.[CustomerReference], Q.[Reference], Q.[DestinationName], COALESCE(D.[DebtorName], P.[ProspectName], '''') AS [CustomerName] FROM [SalesOrder_Quote] Q LEFT JOIN [Debtor] D ON D.[ID] = Q.[CustomerID] LEFT JOIN [Prospect] P ON P.[ID] = Q.[ProspectID]) AS [SalesOrder_Quote]',
+    'Sales quote mail merge'),
+    ('MAILMERGE_SALES_ORDER',
+    'SELECT * FROM (SELECT SO.[ID], SO.[OrderNo], SO.[BackOrderNo], SO.[OrderDate], SO.[CustomerReference], SO.[Reference], SO.[DestinationName], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [SalesOrder] SO LEFT JOIN [Debtor] D ON D.[ID] = SO.[CustomerID]) AS [SalesOrder]',
+    'Sales order mail merge'),
+    ('MAILMERGE_STOCK_ORDER',
+    'SELECT * FROM (SELECT SO.[ID], SO.[OrderNo], SO.[BackOrderNo], SO.[OrderDate], SO.[DateWanted], SO.[ETADate], SO.[Reference], SO.[DeliveryDocketNo], SO.[PrincipalName], SO.[SupplierName], SO.[ReceiverName] FROM [StockOrder] SO) AS [StockOrder]',
+    'Stock order mail merge'),
+    ('MAILMERGE_CUSTOMER_ORDER',
+    'SELECT * FROM (SELECT CO.[ID], CO.[OrderNo], CO.[BackOrderNo], CO.[OrderDate], CO.[CustomerReference], CO.[Reference], CO.[DestinationName], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [CustomerOrder] CO LEFT JOIN [Debtor] D ON D.[ID] = CO.[CustomerID]) AS [CustomerOrder]',
+    'Customer order mail merge'),
+    ('MAILMERGE_CONSIGNMENT_ALERT',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[CustomerReference], C.[SenderName], C.[SenderContactName], C.[PickupDate], C.[PickupTimeFrom], C.[PickupTimeTo], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID]) AS [TMS_Consignment]',
+    'Consignment pickup and in-transit mail merge'),
+    ('MAILMERGE_MANIFEST_NON_SCANNED',
+    'SELECT * FROM (SELECT M.[ID], M.[ManifestNumber], M.[DateEntered], M.[EstStartDateTime], M.[EstFinishDateTime], M.[LoadedBy] FROM [TMS_Manifest] M) AS [TMS_Manifest]',
+    'Manifest non-scanned consignments mail merge'),
+    ('MAILMERGE_CONSIGNMENT_POD',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[CustomerReference], C.[ReceiverName], C.[ActualDeliveryDate], ISNULL(POD.[ReceivedBy], '''') AS [ReceivedBy], POD.[DateSigned], ISNULL(POD.[ConditionNote], '''') AS [ConditionNote], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [TMS_POD] POD ON POD.[ID] = C.[PODID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
+    'Consignment proof of delivery mail merge'),
+    ('MAILMERGE_PALLET_LOAD',
+    'SELECT [WMS_PalletLoad].[ID], [WMS_PalletLoad].[LoadNo], [WMS_PalletLoad].[EnteredDate], [WMS_PalletLoad].[NumPallets], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [WMS_PalletLoad] LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_PalletLoad].[CustomerID]',
+    'Pallet load mail merge'),
+    ('MAILMERGE_CONSIGNMENT_INVOICE_SUMMARY',
+    'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[TotalAmount], (SELECT COUNT(*) FROM [TMS_Consignment] WHERE [TMS_Consignment].[InvoiceID] = [fms_invoiceheader].[ID]) AS [ConsignmentCount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
+    'Consignment invoice summary mail merge')
+GO
 -- ==== End of the schema ====
