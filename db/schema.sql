@@ -13018,6 +13018,37 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2],
     ('IMPORT_INTO_DIRECT_VALUES', 'QB.ValuePerUnit', 'Value per unit', 'PricingQuantityBreak', 'ValuePerUnit', 3),
     ('IMPORT_INTO_DIRECT_VALUES', 'QB.FixedValue', 'Fixed value (quantity break)', 'PricingQuantityBreak', 'FixedValue', 3)
 GO
+-- The kinds of column an import template's field holds (clsImport: a template field's NumField3 names one; NumField1 is
+-- its enumImportTemplateColumnType): the pricing fields a template made from a pricing code adds, and the key columns of
+-- its pricing tables.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'EFFECTIVEDATE', 'EffectiveDate', 1004), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'EXPIRYDATE', 'ExpiryDate', 1005), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'REVIEWDATE', 'ReviewDate', 1006),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MAXIMUMQTYTYPE', 'MaximumQtyType', 1111), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MAXIMUMQTY', 'MaximumQty', 1110), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MINIMUMCHARGE', 'MinimumCharge', 1002),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'QTYBREAKNUMERICFROM', 'QtyBreakNumericFrom', 1009), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'QTYBREAKNUMERICTO', 'QtyBreakNumericTo', 1010), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATE_PER_UNIT', 'Rate Per Unit', 1100),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATE_FIXED_PRICE', 'Rate Fixed Price', 1101), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODSTORAGELOCATIONTYPE', 'ProdStorageLocationType', 251), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRICINGCALCMETHOD', 'PricingCalcMethod', 1070),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CARRIERCODE', 'CarrierCode', 25), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRICINGITEMCODE', 'PricingItemCode', 1042), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CHARGETYPECODE', 'ChargeTypeCode', 16),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CHARGEZONECODE', 'ChargeZoneCode', 1040), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CREDITORCODE', 'CreditorCode', 20), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CUSTOMERGROUPCODE', 'CustomerGroupCode', 14),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEBTORCODE', 'DebtorCode', 10), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DRIVERCODE', 'DriverCode', 625), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FLATORCUMULATIVE', 'FlatOrCumulative', 1011),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FREIGHTTYPECODE', 'FreightTypeCode', 1085), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEPOTFROMCODE', 'DepotFromCode', 600), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FROMDELIVERYZONECODE', 'FromDeliveryZoneCode', 1050),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTCODE', 'ProductCode', 100), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'LOADTYPECODE', 'LoadTypeCode', 610), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PACKAGETYPECODE', 'PackageTypeCode', 515),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRINCIPALCODE', 'PrincipalCode', 12), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'COMMODITYCODE', 'CommodityCode', 40), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTGROUPCODE', 'ProductGroupCode', 103),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTTYPECODE', 'ProductTypeCode', 105), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTSTYLECODE', 'ProductStyleCode', 107), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SENDERRECEIVER', 'SenderReceiver', 54),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOPUDAREACODE', 'ToPUDAreaCode', 1030), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATECARD_RETURN_RECIPROCAL', 'Ratecard Return Reciprocal', 10009), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'ROUTECODE', 'RouteCode', 620),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FROMPUDAREACODE', 'FromPUDAreaCode', 1020), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SERVICECODE', 'ServiceCode', 510), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORZONECODE', 'SubcontractorZoneCode', 1065),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORCHARGEACCOUNT', 'SubcontractorChargeAccount', 1067), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEPOTTOCODE', 'DepotToCode', 605), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOTALCUBICRANGE', 'TotalCubicRange', 1080),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOTALITEMRANGE', 'TotalItemRange', 1082), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TODELIVERYZONECODE', 'ToDeliveryZoneCode', 1060), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORCODE', 'SubcontractorCode', 30),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TRANSPORTMODECODE', 'TransportModeCode', 1090), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'UNITOFMEASURECODE', 'UnitOfMeasureCode', 50), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'VALUEADDINGTYPE', 'ValueAddingType', 1012),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'VEHICLETYPECODE', 'VehicleTypeCode', 615), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'WAREHOUSECODE', 'WarehouseCode', 500)
+GO
+-- An import's destination (clsImport's enumImportGenDestinationType in NumField9): a template names its row in NumField1,
+-- and the import takes only a template made for its own destination.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField9]) VALUES
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'PRICING', 'Pricing', 1), ('IMPORT_GENERAL_DESTINATION_TYPE', 'DEBTOR', 'Customers', 20),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'CREDITOR', 'Suppliers', 30), ('IMPORT_GENERAL_DESTINATION_TYPE', 'IMS_PRODUCT', 'Inventory products', 40),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'WMS_PRODUCT', 'Warehouse products', 50), ('IMPORT_GENERAL_DESTINATION_TYPE', 'FUEL', 'Fuel transactions', 100),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'CREDITOR_INVOICE', 'Supplier invoices', 200), ('IMPORT_GENERAL_DESTINATION_TYPE', 'GL_BUDGET', 'GL budgets', 1000),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'GL_REVISED_BUDGET', 'GL revised budgets', 1001), ('IMPORT_GENERAL_DESTINATION_TYPE', 'GENERIC', 'Generic', 9999)
+GO
 -- More mail-merge statements, one for each kind of document the e-mail builders merge (clsEmailTemplate.GetEmailTemplate):
 -- a support note (new, overdue and closed share it) with its customer and the user it is allocated to; a data
 -- wizard report and form; the task schedule that sends customer order import exceptions; and a rejected customer

@@ -243,6 +243,9 @@ Public Class clsWidget
             End If
 
             typWidget = Populate_Widget(New DataView(dtsDataset.Tables(0)), typConnection, 0)
+            ' The lines come with the header, as UpdateWidget rewrites them from typWidget.Lines.
+            Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet(clsWidgetLine.GetSQL_WidgetLine(typConnection, " WHERE [WidgetID] = " & typWidget.ID & " ORDER BY [ID]"))
+            For iRow As Integer = 0 To dtsLines.Tables(0).Rows.Count - 1 : typWidget.Lines.Add(clsWidgetLine.Populate_WidgetLine(dtsLines, typConnection, iRow)) : Next
         Catch Ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, Ex, MsgBoxStyle.Critical)
         End Try

@@ -238,7 +238,7 @@ End Function
             ' live connection.
             typCompanyParent.CompanyCode = typCompanyChild.CompanyCode
             typCompanyParent.IPAddress = objSQL.IPAddress
-            typCompanyParent.PortNumber = objSQL.PortNo
+            typCompanyParent.PortNumber = Val(objSQL.PortNo)
             typCompanyParent.DatabaseName = objSQL.DatabaseName
             typCompanyParent.UserName = objSQL.UserName
             ' The password is copied in plain form first and only then passed to Encrypt.

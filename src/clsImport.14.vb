@@ -190,7 +190,7 @@ Partial Public Class clsImport
 
                         ' Any template map linked to this pricing code blocks the row. The
                         ' loop only ever clears the flag.
-                        For Each y As TemplateMap In _TemplateMaps.Where(Function(pc) pc.Pricing.PricingCodeID = lngPricingCodeID).ToList()
+                        For Each y As TemplateMap In _TemplateMaps.Where(Function(pc) pc.Pricing IsNot Nothing AndAlso pc.Pricing.PricingCodeID = lngPricingCodeID).ToList()
 
                             bWriteToClass = False
 

@@ -27,7 +27,7 @@ Public Class clsUserPreferences
             .UserID = dtrRow.Item("UserID")
             .ColourString = dtrRow.Item("ColourString").ToString
             .MenuHoverDelay(typConnection) = dtrRow.Item("MenuHoverDelay")
-            If dtrRow.Item("UseMenuHoverDelay") = True Then
+            If CBool(dtrRow.Item("UseMenuHoverDelay")) Then
               .UseMenuHoverDelay = DBConnector.YesNoType.Yes
             Else
               .UseMenuHoverDelay = DBConnector.YesNoType.No

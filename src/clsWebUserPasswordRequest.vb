@@ -99,6 +99,7 @@ Public Class clsWebUserPasswordRequest
             Dim strSQL As String = GetSQL_Insert_WebUserPasswordRequest(typWebUserPasswordRequest, typConnection)
             blnOK = typConnection.dbcConnector.ExecTransaction(strSQL)
             If blnOK = True Then
+                typWebUserPasswordRequest.ID = typConnection.dbcConnector.Identity
                 blnOK = typConnection.dbcConnector.CommitTransaction()
             End If
             If blnOK = False Then

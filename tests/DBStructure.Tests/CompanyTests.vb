@@ -91,8 +91,8 @@ Public Class CompanyTests
 
     <Fact>
     Public Sub ChildCompanyIsRegisteredInItsOwnDatabaseAndItsLocationMarked()
-        ' The parent's connection names its port, which the child's database keeps.
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect(TestDatabase.CreateDatabase(), "1433")
+        ' The parent's connection leaves the port empty (the server's default), which the child's database keeps as 0.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Location] ([Code], [Description]) VALUES ('BNE', 'Brisbane')"))
         Dim lLocationID As Long = typConnection.dbcConnector.Identity
         ' The child company's own database, on this machine.
@@ -114,7 +114,7 @@ Public Class CompanyTests
         Dim typParent As cls_CompanyParent = clsCompanyParent.GetCompanyParent(typChildConnection)
         Assert.Equal("BNE", typParent.CompanyCode)
         Assert.Equal(CType(typConnection.dbcConnector, DBConnector.SQLServer).DatabaseName, typParent.DatabaseName)
-        Assert.Equal(1433, typParent.PortNumber)
+        Assert.Equal(0, typParent.PortNumber)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory() & typChildConnection.chlHandler.GetMessageHistory())
     End Sub
 

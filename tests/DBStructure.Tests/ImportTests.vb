@@ -4,9 +4,11 @@
 Public Class ImportTests
 
     <Fact>
-    Public Sub TemplateFromAQuantityBreakPricingCodeSendsItsColumnsStraightIntoThePricingTablesAndTakesAFile()
+    Public Sub TemplateFromAQuantityBreakPricingCodeSendsItsColumnsStraightIntoThePricingTablesAndSavesAFilesRates()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('PRICING_CODE', 'PALLET', 'Pallet storage', 1)"))
+        ' A quantity break pricing code and its pricing type (TextField3).
+        Dim lPricingTypeID As Long = TestDatabase.AddParam(typConnection, "PRICING_TYPE", "STORAGE", 1)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1], [TextField3]) VALUES ('PRICING_CODE', 'PALLET', 'Pallet storage', 1, @Type)", New Hashtable From {{"@Type", CStr(lPricingTypeID)}}))
         Dim lPricingCodeID As Long = typConnection.dbcConnector.Identity
         Dim lTemplateID As Long
         ' The signed-in user, as the calling program sets it.
@@ -17,7 +19,7 @@ Public Class ImportTests
         End Using
         Dim sFile As String = Path.Combine(Path.GetTempPath(), "ImportTests-" & Guid.NewGuid().ToString("N") & ".csv")
         Dim sCols = String.Join(",", typConnection.dbcConnector.GetDataSet("SELECT [TextField1] FROM [Param] WHERE [Param] = 'IMPORT_TEMPLATE_FIELDS' ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
-        File.WriteAllText(sFile, sCols & vbCrLf & "01/07/2026,,,,,,1,10,2.5,5" & vbCrLf)
+        File.WriteAllText(sFile, sCols & vbCrLf & "01/07/2026,01/07/2027,01/06/2027,,,,1,10,2.5,5" & vbCrLf)
         Using objImport As New clsImport(clsImport.enumImportGenDestinationType.Pricing, typConnection)
             objImport.TemplateID = lTemplateID
             Assert.True(objImport.LoadInputFile(sFile))
@@ -26,8 +28,14 @@ Public Class ImportTests
             Assert.True(objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView)))
             Assert.Equal(1L, objImport.ImportValidRows)
             Assert.True(objImport.CanSave)
+            Assert.True(objImport.SaveImportedTable(True))
         End Using
         File.Delete(sFile)
+        ' The file's rates are saved under the pricing code: its effective date and its quantity break.
+        Dim dtbSaved As DataTable = typConnection.dbcConnector.GetDataSet("SELECT H.[PricingCodeID], Q.[QtyFrom], Q.[QtyTo], Q.[ValuePerUnit], Q.[FixedValue] FROM [PricingHeader] H INNER JOIN [PricingEffectiveDate] E ON E.[PricingHeaderID] = H.[ID] INNER JOIN [PricingQuantityBreak] Q ON Q.[PricingEffectiveDateID] = E.[ID]").Tables(0)
+        Assert.Equal(1, dtbSaved.Rows.Count)
+        Assert.Equal(lPricingCodeID, CLng(dtbSaved.Rows(0)("PricingCodeID")))
+        Assert.Equal({1D, 10D, 2.5D, 5D}, {"QtyFrom", "QtyTo", "ValuePerUnit", "FixedValue"}.Select(Function(c) CDec(dtbSaved.Rows(0)(c))).ToArray)
 
         ' Each field: where its value goes for a plain pricing code (NumField9) and for a quantity break one (NumField8).
         Dim dtbFields As DataTable = typConnection.dbcConnector.GetDataSet("SELECT F.[TextField1] AS [Column], D.[TextField1] + '.' + D.[TextField2] AS [Direct], Q.[TextField1] + '.' + Q.[TextField2] AS [QtyBk] FROM [Param] F LEFT JOIN [Param] D ON D.[ID] = F.[NumField9] LEFT JOIN [Param] Q ON Q.[ID] = F.[NumField8] WHERE F.[Param] = 'IMPORT_TEMPLATE_FIELDS' AND F.[NumField1] = @Template ORDER BY F.[ID]", New Hashtable From {{"@Template", lTemplateID}}).Tables(0)

@@ -20,11 +20,12 @@ Public Class ServicesRecordsTests
         Assert.True(clsWidget.InsertWidget(typWidget, typConnection))
         Dim typRead As cls_Widget = clsWidget.GetWidget(typWidget.ID, typConnection)
         Assert.Equal("Sales today", typRead.Description)
-        Assert.Equal({11L, 12L}, ReadLines(typWidget.ID, typConnection))
+        Assert.Equal({11L, 12L}, typRead.Lines.Select(Function(l) l.ProductID).ToArray)
         Assert.True(clsWidget.IsExist_Widget("SALES", 0, typConnection))
 
+        ' The widget read back is edited and saved with its lines.
         typRead.Description = "Sales this week"
-        typRead.Lines.Add(New cls_WidgetLine With {.ProductID = 12})
+        typRead.Lines.RemoveAt(0)
         Assert.True(clsWidget.UpdateWidget(typRead, typConnection))
         Assert.Equal("Sales this week", clsWidget.GetWidget(typWidget.ID, typConnection).Description)
         Assert.Equal({12L}, ReadLines(typWidget.ID, typConnection))
@@ -48,6 +49,10 @@ Public Class ServicesRecordsTests
 
         Dim typRequest As New cls_WebUserPasswordRequest With {.WebUserID = typUser.ID, .RequestID = Guid.NewGuid, .RequestDateTime = #2026-05-01 10:00#}
         Assert.True(clsWebUserPasswordRequest.SaveWebUserPasswordRequest(typRequest, typConnection))
+        ' Saved again, the same request is overwritten rather than added twice.
+        typRequest.RequestDateTime = #2026-05-01 10:05#
+        Assert.True(clsWebUserPasswordRequest.SaveWebUserPasswordRequest(typRequest, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [WebUserPasswordRequest]").Rows.Count)
         ' The request is found again by the ID that the mailed link carries.
         Dim sRequestClause As String = " WHERE [RequestID] = " & typConnection.dbcConnector.Str2SQL(typRequest.RequestID.ToString)
         Assert.Equal(typUser.ID, clsWebUserPasswordRequest.GetWebUserPasswordRequest(sRequestClause, typConnection).WebUserID)
@@ -130,6 +135,7 @@ Public Class ServicesRecordsTests
 
         Assert.True(clsUserPreferences.InsertUserPreferences(typPreferences, typConnection))
         Dim typRead As cls_UserPreferences = clsUserPreferences.GetUserPreferences(5, typConnection)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.UseMenuHoverDelay)
         Assert.Equal("255,0,0", clsUserPreferences.GetColourRGBCode(5, typConnection))
         Assert.Equal("Dock printer", clsUserPrinterPreferences.GetUserPrinterPreferences(" WHERE [ReportItemID] = 12 AND [UserID] = 5", typConnection).PrinterName)
         typRead.ColourString = "0,0,255"
