@@ -14129,6 +14129,37 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2],
     ('IMPORT_INTO_DIRECT_VALUES', 'QB.ValuePerUnit', 'Value per unit', 'PricingQuantityBreak', 'ValuePerUnit', 3),
     ('IMPORT_INTO_DIRECT_VALUES', 'QB.FixedValue', 'Fixed value (quantity break)', 'PricingQuantityBreak', 'FixedValue', 3)
 GO
+-- The kinds of column an import template's field holds (clsImport: a template field's NumField3 names one; NumField1 is
+-- its enumImportTemplateColumnType): the pricing fields a template made from a pricing code adds, and the key columns of
+-- its pricing tables.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'EFFECTIVEDATE', 'EffectiveDate', 1004), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'EXPIRYDATE', 'ExpiryDate', 1005), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'REVIEWDATE', 'ReviewDate', 1006),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MAXIMUMQTYTYPE', 'MaximumQtyType', 1111), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MAXIMUMQTY', 'MaximumQty', 1110), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MINIMUMCHARGE', 'MinimumCharge', 1002),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'QTYBREAKNUMERICFROM', 'QtyBreakNumericFrom', 1009), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'QTYBREAKNUMERICTO', 'QtyBreakNumericTo', 1010), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATE_PER_UNIT', 'Rate Per Unit', 1100),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATE_FIXED_PRICE', 'Rate Fixed Price', 1101), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODSTORAGELOCATIONTYPE', 'ProdStorageLocationType', 251), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRICINGCALCMETHOD', 'PricingCalcMethod', 1070),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CARRIERCODE', 'CarrierCode', 25), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRICINGITEMCODE', 'PricingItemCode', 1042), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CHARGETYPECODE', 'ChargeTypeCode', 16),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CHARGEZONECODE', 'ChargeZoneCode', 1040), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CREDITORCODE', 'CreditorCode', 20), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CUSTOMERGROUPCODE', 'CustomerGroupCode', 14),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEBTORCODE', 'DebtorCode', 10), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DRIVERCODE', 'DriverCode', 625), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FLATORCUMULATIVE', 'FlatOrCumulative', 1011),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FREIGHTTYPECODE', 'FreightTypeCode', 1085), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEPOTFROMCODE', 'DepotFromCode', 600), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FROMDELIVERYZONECODE', 'FromDeliveryZoneCode', 1050),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTCODE', 'ProductCode', 100), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'LOADTYPECODE', 'LoadTypeCode', 610), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PACKAGETYPECODE', 'PackageTypeCode', 515),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRINCIPALCODE', 'PrincipalCode', 12), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'COMMODITYCODE', 'CommodityCode', 40), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTGROUPCODE', 'ProductGroupCode', 103),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTTYPECODE', 'ProductTypeCode', 105), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTSTYLECODE', 'ProductStyleCode', 107), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SENDERRECEIVER', 'SenderReceiver', 54),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOPUDAREACODE', 'ToPUDAreaCode', 1030), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATECARD_RETURN_RECIPROCAL', 'Ratecard Return Reciprocal', 10009), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'ROUTECODE', 'RouteCode', 620),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FROMPUDAREACODE', 'FromPUDAreaCode', 1020), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SERVICECODE', 'ServiceCode', 510), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORZONECODE', 'SubcontractorZoneCode', 1065),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORCHARGEACCOUNT', 'SubcontractorChargeAccount', 1067), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEPOTTOCODE', 'DepotToCode', 605), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOTALCUBICRANGE', 'TotalCubicRange', 1080),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOTALITEMRANGE', 'TotalItemRange', 1082), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TODELIVERYZONECODE', 'ToDeliveryZoneCode', 1060), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORCODE', 'SubcontractorCode', 30),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TRANSPORTMODECODE', 'TransportModeCode', 1090), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'UNITOFMEASURECODE', 'UnitOfMeasureCode', 50), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'VALUEADDINGTYPE', 'ValueAddingType', 1012),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'VEHICLETYPECODE', 'VehicleTypeCode', 615), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'WAREHOUSECODE', 'WarehouseCode', 500)
+GO
+-- An import's destination (clsImport's enumImportGenDestinationType in NumField9): a template names its row in NumField1,
+-- and the import takes only a template made for its own destination.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField9]) VALUES
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'PRICING', 'Pricing', 1), ('IMPORT_GENERAL_DESTINATION_TYPE', 'DEBTOR', 'Customers', 20),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'CREDITOR', 'Suppliers', 30), ('IMPORT_GENERAL_DESTINATION_TYPE', 'IMS_PRODUCT', 'Inventory products', 40),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'WMS_PRODUCT', 'Warehouse products', 50), ('IMPORT_GENERAL_DESTINATION_TYPE', 'FUEL', 'Fuel transactions', 100),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'CREDITOR_INVOICE', 'Supplier invoices', 200), ('IMPORT_GENERAL_DESTINATION_TYPE', 'GL_BUDGET', 'GL budgets', 1000),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'GL_REVISED_BUDGET', 'GL revised budgets', 1001), ('IMPORT_GENERAL_DESTINATION_TYPE', 'GENERIC', 'Generic', 9999)
+GO
 -- More mail-merge statements, one for each kind of document the e-mail builders merge (clsEmailTemplate.GetEmailTemplate):
 -- a support note (new, overdue and closed share it) with its customer and the user it is allocated to; a data
 -- wizard report and form; the task schedule that sends customer order import exceptions; and a rejected customer
@@ -14166,5 +14197,55 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMER
     ('MAILMERGE_CONSIGNMENT',
     'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[Consignment_Date], C.[CustomerReference], C.[SenderName], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
     'Consignment mail merge')
+GO
+-- The remaining mail-merge statements. Most types' runs append " WHERE [ID] = <document>", so these select from a
+-- derived table: a creditor payment's remittance advice, a creditor invoice and a subcontractor payment (each with its
+-- creditor), a pre-delivery confirmation and a consignment's pre-delivery booking (with the sender or receiver), a sales
+-- quote (also its pro-forma invoice) with its customer or prospect, a sales order's pro-forma invoice, a stock order, a
+-- cancelled customer order, a consignment for its pickup notice and in-transit alerts, and a manifest whose consignments
+-- were not scanned. A pallet load's run appends " WHERE [WMS_PalletLoad].[ID] = <load>" and fills the company fields; a
+-- consignment's proof of delivery fills %ConsignmentID%; the consignment invoice summary takes the invoice's path.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_REMITTANCE',
+    'SELECT * FROM (SELECT P.[ID], P.[PaymentNo], P.[PaymentDate], P.[PaymentReference], P.[TotalAmount], ISNULL(C.[Code], '''') AS [CreditorCode], ISNULL(C.[Name], '''') AS [CreditorName] FROM [FMS_CreditorPaymentsHeader] P LEFT JOIN [Creditor] C ON C.[ID] = P.[CreditorID]) AS [FMS_CreditorPaymentsHeader]',
+    'Remittance advice mail merge'),
+    ('MAILMERGE_CREDITOR_INVOICE',
+    'SELECT * FROM (SELECT I.[ID], I.[InvoiceNo], I.[InvoiceRef], I.[Reference], I.[InvoiceDate], I.[DueDate], I.[GrossAmount], I.[TaxAmount], I.[NettAmount], ISNULL(C.[Code], '''') AS [CreditorCode], ISNULL(C.[Name], '''') AS [CreditorName] FROM [FMS_CreditorInvoice] I LEFT JOIN [Creditor] C ON C.[ID] = I.[CreditorID]) AS [FMS_CreditorInvoice]',
+    'Creditor invoice mail merge'),
+    ('MAILMERGE_SUBCONTRACTOR_PAYMENT',
+    'SELECT * FROM (SELECT S.[ID], S.[PaymentNo], S.[PaymentDate], S.[TotalDeliveryHours], S.[TotalPickupHours], S.[NetAmount], S.[TotalTax], S.[TotalAmount], ISNULL(C.[Code], '''') AS [SubcontractorCode], ISNULL(C.[Name], '''') AS [SubcontractorName] FROM [SubcontractorPaymentHeader] S LEFT JOIN [TMS_Subcontractor] T ON T.[ID] = S.[SubcontractorID] LEFT JOIN [Creditor] C ON C.[ID] = T.[CreditorID]) AS [SubcontractorPaymentHeader]',
+    'Subcontractor payment mail merge'),
+    ('MAILMERGE_PRE_DELIVERY_CONFIRMATION',
+    'SELECT * FROM (SELECT PD.[ID], PD.[ConsignmentDeliveryDate], PD.[ManifestStartDate], PD.[ManifestFinishDate], PD.[BookedWith], ISNULL(M.[ManifestNumber], '''') AS [ManifestNumber], ISNULL(SR.[Code], '''') AS [ReceiverCode], ISNULL(SR.[Name], '''') AS [ReceiverName] FROM [TMS_PreDeliveryConfirmation] PD LEFT JOIN [TMS_Manifest] M ON M.[ID] = PD.[ManifestID] LEFT JOIN [SenderReceiver] SR ON SR.[ID] = PD.[SenderReceiverID]) AS [TMS_PreDeliveryConfirmation]',
+    'Pre-delivery confirmation mail merge'),
+    ('MAILMERGE_CONSIGNMENT_PRE_DELIVERY',
+    'SELECT * FROM (SELECT PD.[ID], PD.[BookinDate], PD.[BookedWith], ISNULL(SR.[Code], '''') AS [ReceiverCode], ISNULL(SR.[Name], '''') AS [ReceiverName] FROM [TMS_CNPreDelivery] PD LEFT JOIN [SenderReceiver] SR ON SR.[ID] = PD.[SenderReceiverID]) AS [TMS_CNPreDelivery]',
+    'Consignment pre-delivery mail merge'),
+    ('MAILMERGE_SALES_QUOTE',
+    'SELECT * FROM (SELECT Q.[ID], Q.[OrderNo], Q.[OrderDate], Q.[CustomerReference], Q.[Reference], Q.[DestinationName], COALESCE(D.[DebtorName], P.[ProspectName], '''') AS [CustomerName] FROM [SalesOrder_Quote] Q LEFT JOIN [Debtor] D ON D.[ID] = Q.[CustomerID] LEFT JOIN [Prospect] P ON P.[ID] = Q.[ProspectID]) AS [SalesOrder_Quote]',
+    'Sales quote mail merge'),
+    ('MAILMERGE_SALES_ORDER',
+    'SELECT * FROM (SELECT SO.[ID], SO.[OrderNo], SO.[BackOrderNo], SO.[OrderDate], SO.[CustomerReference], SO.[Reference], SO.[DestinationName], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [SalesOrder] SO LEFT JOIN [Debtor] D ON D.[ID] = SO.[CustomerID]) AS [SalesOrder]',
+    'Sales order mail merge'),
+    ('MAILMERGE_STOCK_ORDER',
+    'SELECT * FROM (SELECT SO.[ID], SO.[OrderNo], SO.[BackOrderNo], SO.[OrderDate], SO.[DateWanted], SO.[ETADate], SO.[Reference], SO.[DeliveryDocketNo], SO.[PrincipalName], SO.[SupplierName], SO.[ReceiverName] FROM [StockOrder] SO) AS [StockOrder]',
+    'Stock order mail merge'),
+    ('MAILMERGE_CUSTOMER_ORDER',
+    'SELECT * FROM (SELECT CO.[ID], CO.[OrderNo], CO.[BackOrderNo], CO.[OrderDate], CO.[CustomerReference], CO.[Reference], CO.[DestinationName], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [CustomerOrder] CO LEFT JOIN [Debtor] D ON D.[ID] = CO.[CustomerID]) AS [CustomerOrder]',
+    'Customer order mail merge'),
+    ('MAILMERGE_CONSIGNMENT_ALERT',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[CustomerReference], C.[SenderName], C.[SenderContactName], C.[PickupDate], C.[PickupTimeFrom], C.[PickupTimeTo], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID]) AS [TMS_Consignment]',
+    'Consignment pickup and in-transit mail merge'),
+    ('MAILMERGE_MANIFEST_NON_SCANNED',
+    'SELECT * FROM (SELECT M.[ID], M.[ManifestNumber], M.[DateEntered], M.[EstStartDateTime], M.[EstFinishDateTime], M.[LoadedBy] FROM [TMS_Manifest] M) AS [TMS_Manifest]',
+    'Manifest non-scanned consignments mail merge'),
+    ('MAILMERGE_CONSIGNMENT_POD',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[CustomerReference], C.[ReceiverName], C.[ActualDeliveryDate], ISNULL(POD.[ReceivedBy], '''') AS [ReceivedBy], POD.[DateSigned], ISNULL(POD.[ConditionNote], '''') AS [ConditionNote], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [TMS_POD] POD ON POD.[ID] = C.[PODID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
+    'Consignment proof of delivery mail merge'),
+    ('MAILMERGE_PALLET_LOAD',
+    'SELECT [WMS_PalletLoad].[ID], [WMS_PalletLoad].[LoadNo], [WMS_PalletLoad].[EnteredDate], [WMS_PalletLoad].[NumPallets], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [WMS_PalletLoad] LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_PalletLoad].[CustomerID]',
+    'Pallet load mail merge'),
+    ('MAILMERGE_CONSIGNMENT_INVOICE_SUMMARY',
+    'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[TotalAmount], (SELECT COUNT(*) FROM [TMS_Consignment] WHERE [TMS_Consignment].[InvoiceID] = [fms_invoiceheader].[ID]) AS [ConsignmentCount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
+    'Consignment invoice summary mail merge')
 GO
 -- ==== End of the schema ====
