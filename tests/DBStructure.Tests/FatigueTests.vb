@@ -6,7 +6,7 @@ Public Class FatigueTests
     ''' time zone ten hours ahead of UTC and a driver; returns the time zone's ID. The statuses are
     ''' seeded first, so their IDs are the same in every test (clsTripPlanStatusVar keeps them).
     ''' </summary>
-    Private Shared Function SeedTripPlanning(ByVal typConnection As clsConnectionVars, ByRef lDriverID As Long) As Long
+    Friend Shared Function SeedTripPlanning(ByVal typConnection As clsConnectionVars, ByRef lDriverID As Long) As Long
         For Each eStatus As eTripPlanStatus In {eTripPlanStatus.Cancelled, eTripPlanStatus.Proposed, eTripPlanStatus.InTransit, eTripPlanStatus.Completed, eTripPlanStatus.Finalised}
             TestDatabase.AddParam(typConnection, "TRIP_PLAN_STATUS", eStatus.ToString.ToUpper, eStatus)
         Next

@@ -5,23 +5,35 @@
 Public Class StandInResultTypeTests
 
     <Fact>
-    Public Sub TripPlanLinesInTheDriversTimeAreDates()
-        ' The grid statement reads dbo.ConvertFromUTCDate(...) (RETURNS DATETIME) and DATEADD of it: date columns, so the view filters by date.
+    Public Sub FatigueCheckCountsTheWorkOfTheDayBeforeFromItsDiary()
+        ' The diary history is read through dbo.ConvertFromUTCDate (RETURNS DATETIME): date rows, merged with the new day's grid.
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [TimeZone] ([Code], [Offset], [DSTUsedFlag]) VALUES ('QLD', 10, 0)"))
-        Dim lTimeZoneID As Long = dbc.Identity
-        Dim sLine As String = "INSERT INTO [TMS_TripPlanEstLine] ([TripPlanID], [LineTime], [Location], [BreakLength]) VALUES (4, @At, @Location, @Break)"
-        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@At", #3/1/2026 8:00:00 PM#}, {"@Location", "Depot"}, {"@Break", 0}}))
-        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@At", #3/2/2026 1:00:00 AM#}, {"@Location", "Gympie"}, {"@Break", 0.5}}))
+        Dim lDriverID As Long
+        Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
+        Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
+        TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
+        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
+        Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
+        ' 1 March: work from 18:00 to midnight, saved as the driver's diary.
+        Dim typDiary As New cls_TMS_WorkDiary With {.DriverID = lDriverID, .DiaryDate = #2026-03-01#, .TimeZoneID = lTimeZoneID}
+        Dim dtvDayBefore As DataView = clsWorkDiaryLine.GetWorkDiaryLines(0, typDiary.DiaryDate, typConnection)
+        For iRow As Integer = 0 To dtvDayBefore.Count - 1
+            dtvDayBefore(iRow)("WorkingFlag") = If(CDate(dtvDayBefore(iRow)("LineTime")).Hour >= 18, 1, 0)
+            typDiary.DiaryLines.Add(clsWorkDiaryLine.Populate_TMS_WorkDiaryLine(dtvDayBefore, typConnection, iRow))
+        Next
+        Assert.True(clsWorkDiary.InsertTMS_WorkDiary(typDiary, typConnection))
+        ' 2 March: work from midnight to 07:00, seven hours, twelve in 24 only with the evening before.
+        Dim dtvLines As DataView = clsWorkDiaryLine.GetWorkDiaryLines(0, #2026-03-02#, typConnection)
+        For Each drvLine As DataRowView In dtvLines
+            drvLine("WorkingFlag") = If(CDate(drvLine("LineTime")).Hour < 7, 1, 0)
+        Next
 
-        Dim dtvLines As DataView = clsTripPlanEstLine.GetTripPlanEstLines(4, lTimeZoneID, typConnection)
-        dtvLines.RowFilter = "LineTime >= #3/2/2026 10:00#"
+        Dim typResult As clsFatigueProcessor.ValidationResults = New clsFatigueProcessor().ValidateWorkDiaryLines(lDriverID, False, dtvLines, eFatigueScheme.STD, lTimeZoneID, #2026-03-02#, typConnection)
 
-        Assert.Equal(1, dtvLines.Count)
-        Assert.Equal("Gympie", dtvLines(0)("Location"))
-        Assert.Equal(#3/2/2026 11:00:00 AM#, dtvLines(0)("LineTime"))
-        Assert.Equal(#3/2/2026 11:30:00 AM#, dtvLines(0)("EndRestTime"))
+        Assert.False(typResult.ValidResult)
+        Assert.Equal(eFatigueReason.OverMaxWorkHours, typResult.BreachReason)
+        ' Six hours the evening before and six from midnight: the quarter hour from 06:00 is the first past twelve.
+        Assert.Equal(#2026-03-02 06:00#, typResult.BreachTime)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -360,19 +360,24 @@ Public Class StandInTests
     End Sub
 
     <Fact>
-    Public Sub StringAggJoinsEachGroupsValuesInItsWithinGroupOrder()
-        ' STRING_AGG(x, sep) WITHIN GROUP (ORDER BY ...), as manufacturing's FML_MasterBatchGetSubBatches (db/schema.sql) sends it.
+    Public Sub MasterBatchPlansItsCardsParentsBeforeSubBatches()
+        ' EXEC FML_MasterBatchGetSubBatches (db/schema.sql): a recursive WITH, then STRING_AGG(...) WITHIN GROUP (ORDER BY [Depth] DESC, [ID]).
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddParam(typConnection, "GRADE", "B", 1)
-        AddParam(typConnection, "GRADE", "A", 1)
-        AddParam(typConnection, "GRADE", "C", 2)
-        AddParam(typConnection, "SIZE", "S", 1)
+        Dim sCard As String = "INSERT INTO [FML_BatchCard] ([BatchNumber], [MasterBatchID], [ParentBatchCardID]) VALUES (@Number, @Master, @Parent)"
+        Assert.True(typConnection.dbcConnector.ExecSQL(sCard, New Hashtable From {{"@Number", "B1"}, {"@Master", 7}, {"@Parent", 0}}))
+        Dim lFirstID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL(sCard, New Hashtable From {{"@Number", "B2"}, {"@Master", 7}, {"@Parent", 0}}))
+        Dim lSecondID As Long = typConnection.dbcConnector.Identity
+        ' The first card's sub batch, made for it under a master batch of its own.
+        Assert.True(typConnection.dbcConnector.ExecSQL(sCard, New Hashtable From {{"@Number", "B1-1"}, {"@Master", 8}, {"@Parent", lFirstID}}))
+        Dim lSubID As Long = typConnection.dbcConnector.Identity
+        Dim sIDs As String = ""
 
-        Dim dtbGroups As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [Param], STRING_AGG(CAST([Code] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [NumField1] DESC, [Code]) AS [Codes], " &
-                                                                             "ISNULL(STRING_AGG([Description], '-'), '') AS [Any] FROM [Param] WHERE [Param] IN ('GRADE', 'SIZE') GROUP BY [Param] ORDER BY [Param]")
+        Dim lstBatches As List(Of clsMasterBatchPlanning.clsBatchesToPlan) = clsMasterBatchPlanning.FillListOfAllBatches(7, typConnection, True, sIDs)
 
-        Assert.Equal("GRADE|C,A,B;SIZE|S", Rows(dtbGroups.DefaultView.ToTable(False, "Param", "Codes")))
-        Assert.Equal(3, dtbGroups.Rows(0)("Any").ToString().Split("-"c).Length)
+        Assert.Equal(String.Join(",", lSubID, lFirstID, lSecondID), sIDs)
+        Assert.Equal({lSecondID, lFirstID, lSubID}, lstBatches.Select(Function(b) b.lBatchCardID).ToArray())
+        Assert.Equal({1, 1, 2}, lstBatches.Select(Function(b) b.iDepth).ToArray())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
