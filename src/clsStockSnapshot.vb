@@ -97,7 +97,7 @@ Public Class clsStockSnapshot
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) 'Most likely first hting in this procedure should be a check, to see if the dataset holds any records ?
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     ' lRow picks which row to load. Only the two date columns are checked for
                     ' DBNull.
                     With dtsDataset.Tables(0).Rows(lRow)
@@ -118,7 +118,7 @@ Public Class clsStockSnapshot
                         typWMS_StockSnapshot.ServiceChargeID = CLng(.Item("ServiceChargeID"))
 
                     End With
-                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
                     'No records found ... handle this here or in the calling code ? Up to You !
             End Select
         Catch ex As Exception
@@ -145,10 +145,10 @@ Public Class clsStockSnapshot
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                     Return False
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     typSnapshot = Populate_WMS_StockSnapshot(dstSnapshot, typConnection, 0)
                     Return True
-                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
                     ' No snapshot for this principal, warehouse and date: one is built. The row is
                     ' then re-read so the database-set fields such as DateGenerated are filled.
                     Dim lSnapshotID As Long = CreateSnapshot(typSnapshot, typConnection, bFromTask, sReturnMessage)
@@ -203,9 +203,9 @@ Public Class clsStockSnapshot
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstResults)
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
-                Case DBConnector.TrueFalseErrorType.False
-                    Return CLng(0)
                 Case DBConnector.TrueFalseErrorType.True
+                    Return CLng(0)
+                Case DBConnector.TrueFalseErrorType.False
                     Return CLng(dstResults.Tables(0).Rows(0).Item("ID"))
             End Select
         Catch ex As Exception
@@ -227,9 +227,9 @@ Public Class clsStockSnapshot
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstResults)
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
-                Case DBConnector.TrueFalseErrorType.False
-                    Return CLng(0)
                 Case DBConnector.TrueFalseErrorType.True
+                    Return CLng(0)
+                Case DBConnector.TrueFalseErrorType.False
                     Return CLng(dstResults.Tables(0).Rows(0).Item("ID"))
             End Select
         Catch ex As Exception
@@ -428,7 +428,7 @@ Public Class clsStockSnapshot
                 Select Case typConnection.dbcConnector.DatasetIsEmpty(dstResults)
                     Case DBConnector.TrueFalseErrorType.Error
                         Return 0
-                    Case DBConnector.TrueFalseErrorType.True
+                    Case DBConnector.TrueFalseErrorType.False
                         Dim sList As String = ""
                         For i = 0 To dstResults.Tables(0).Rows.Count - 1
                             With dstResults.Tables(0).Rows(i)
@@ -1464,10 +1464,10 @@ Public Class clsStockSnapshot
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                     Return False
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     typConnection.chlHandler.MLMsg_Handler("clsStockSnapshot_7", MsgBoxStyle.Exclamation)
                     Return False
-                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
                     Return True
             End Select
 
@@ -1499,9 +1499,9 @@ Public Class clsStockSnapshot
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
                     Return False
-                Case DBConnector.TrueFalseErrorType.True
-                    bUseReceiptDates = False
                 Case DBConnector.TrueFalseErrorType.False
+                    bUseReceiptDates = False
+                Case DBConnector.TrueFalseErrorType.True
                     bUseReceiptDates = True
 
             End Select
@@ -1533,10 +1533,10 @@ Public Class clsStockSnapshot
                 Case DBConnector.TrueFalseErrorType.Error
                     'error
                     Return False
-                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
                     'not found - all ok, nothing to do
                     Return True
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     'found - see if storage charge raised for this snapshot
                     If dstTest.Tables(0).Rows(0).Item("ServiceChargeID") > 0 Then
                         bSkipPrincipal = True
@@ -1754,7 +1754,7 @@ Public Class clsStockSnapshot
                 Case DBConnector.TrueFalseErrorType.Error
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     Dim sList As String = ""
                     For Each myRow As DataRow In dst.Tables(0).Rows
                         sList = sList & "    " & myRow.Item("Code").ToString & " - " & myRow.Item("LongDescription") & ", " & vbNewLine
@@ -1797,7 +1797,7 @@ Public Class clsStockSnapshot
                 Case DBConnector.TrueFalseErrorType.Error
                     Return False
 
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     Dim sList As String = ""
                     For Each myRow As DataRow In dst.Tables(0).Rows
                         sList = sList & "    " & myRow.Item("Code").ToString & " - " & myRow.Item("LongDescription") & ", " & vbNewLine
@@ -1855,7 +1855,7 @@ Public Class clsStockSnapshot
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException())
 
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     Dim sList As String = ""
                     For i = 0 To dst.Tables(0).Rows.Count - 1
                         With dst.Tables(0).Rows(i)
@@ -2291,10 +2291,10 @@ Public Class clsStockSnapshot
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstSnapshot)
                 Case DBConnector.TrueFalseErrorType.Error
                     Return False
-                Case DBConnector.TrueFalseErrorType.False
+                Case DBConnector.TrueFalseErrorType.True
                     Return True
 
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.False
                     For Each myRow As DataRow In dstSnapshot.Tables(0).Rows
 
                         lProduct = CLng(myRow.Item("ProductID"))

@@ -95,4 +95,31 @@ Public Class StockPostingTests
         Assert.Equal(lBinID, CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin]").Tables(0).Rows(0)(0)))
     End Sub
 
+    <Fact>
+    Public Sub AStockSnapshotCountsEachBinsPalletsAtItsDateAndIsFoundAgainForThatDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPalletUOMID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PALLET", 1)
+        Dim lProductID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES ('RICE', 'Rice', 5)"))
+            lProductID = .Identity
+            Dim colStock As New Hashtable From {{"@ProductID", lProductID}, {"@UOMID", lPalletUOMID}, {"@After", New Date(2024, 3, 5)}}
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 32.5)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty], [Volume]) VALUES (@ProductID, 5, 1, 0.02)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (4, 2, @ProductID, 8, '', 170)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_StockTransaction] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [Qty], [DocumentDate], [TransactionType]) VALUES (4, 2, @ProductID, 8, '', 20, @After, 1)", colStock))
+        End With
+        Dim typSnapshot As New cls_WMS_StockSnapshot With {.PrincipalID = 4, .WarehouseID = 2, .EffectiveDate = New Date(2024, 3, 3)}
+
+        Assert.True(clsStockSnapshot.GetSnapshot(typSnapshot, typConnection), typConnection.chlHandler.GetMessageHistory() & typConnection.dbcConnector.GetErrorException?.Message)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(5, typSnapshot.TotalNonDGPalletsCalc)
+        Assert.Equal(4.62, typSnapshot.TotalNonDGPalletsActual)
+        Dim typAgain As New cls_WMS_StockSnapshot With {.PrincipalID = 4, .WarehouseID = 2, .EffectiveDate = New Date(2024, 3, 3)}
+        Assert.True(clsStockSnapshot.GetSnapshot(typAgain, typConnection))
+        Assert.Equal(typSnapshot.ID, typAgain.ID)
+        Assert.Equal(typSnapshot.ID, clsStockSnapshot.GetSnapshotID(2, 4, New Date(2024, 3, 3), typConnection))
+    End Sub
+
 End Class
