@@ -83,4 +83,59 @@ Public Class TaxTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ManualTaxEntryIsNumberedWithATaxDetailForItsTaxedAndItsTaxFreePart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "MANUAL_TAX", "ThaiTax_ManualEntry", "ManualTaxNo", "MT")
+        Dim typEntry As New cls_ThaiTax_ManualEntry With {.GLPeriodID = 3, .TaxCategory = 1, .TaxCodeID = 11, .GrossAmount = 107, .NetAmount = 100, .TaxAmount = 7, .Percentage = 7,
+            .TaxFreeAmount = 20, .TaxFreeCodeID = 12, .DocTypeID = 5, .DocNo = "TAX-31", .DocDate = #3/14/2026#, .RefCode = "C001", .RefName = "Bolt Supplies", .Description = "Import duty", .UserID = 3, .LastUpdated = #3/14/2026 10:00:00 AM#}
+
+        Assert.True(clsThaiTax_ManualEntry.SaveManualTax(typEntry, False, typConnection))
+
+        Dim typRead As cls_ThaiTax_ManualEntry = clsThaiTax_ManualEntry.GetThaiTax_ManualEntry(" WHERE [ManualTaxNo] = 'MT0001'", typConnection)
+        Assert.Equal("TAX-31", typRead.DocNo)
+        Assert.Equal(107.0, typRead.GrossAmount)
+        Dim dtaDetails As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID], [TaxCodeID], [GrossAmount], [TaxAmount], [DocID] FROM [ThaiTax_Detail] ORDER BY [ID]")
+        Assert.Equal({11L, 12L}, dtaDetails.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("TaxCodeID"))).ToArray())
+        Assert.Equal({7D, 0D}, dtaDetails.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TaxAmount"))).ToArray())
+        Assert.True(dtaDetails.Rows.Cast(Of DataRow).All(Function(r) CLng(r("DocID")) = typRead.ID))
+        ' The tax-free part is marked not claimable.
+        Dim lDetailID As Long = CLng(dtaDetails.Rows(1)("ID"))
+        Assert.True(clsThaiTax_Detail.Update_Claimable(lDetailID, DBConnector.YesNoType.No, typConnection))
+        Assert.Equal(DBConnector.YesNoType.No, clsThaiTax_Detail.GetThaiTax_Detail(lDetailID, typConnection).Claimable)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PayrollJournalEntersItsWagesInTheBASAndCancellingTakesThemOut()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typYear As cls_FMS_BAS_Year = AddBASQuarter(typConnection)
+        AddAutoNumber(typConnection, "MANUAL_BAS", "FMS_BAS_ManualEntry", "BASNo", "MB")
+        Dim lProfitAndLossID As Long = AddParam(typConnection, "ACCOUNT_TYPE", "PL", 2)
+        Dim lWagesID As Long = LedgerTests.AddGLAccount(typConnection, "6500", lProfitAndLossID)
+        Dim lBankID As Long = LedgerTests.AddGLAccount(typConnection, "1000", lProfitAndLossID)
+        Dim lCategoryID As Long = clsBASCategory.GetBASCategoryID(eBASCategories.G11, typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2]) VALUES ('PAYROLL_BAS', 'WAGES', 'Wages', @AccountID, @CategoryID)",
+                                                       New Hashtable From {{"@AccountID", lWagesID}, {"@CategoryID", lCategoryID}}))
+        Dim typJournal As New cls_FMS_JournalHeader With {.JournalNo = "GJ0007", .JournalDescription = "March payroll", .JournalDate = #3/31/2026#, .JournalReference = "", .CreatedByID = 3}
+        typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.GL_AccountID = lWagesID, .Amount = 5000, .Description = "Wages"},
+                                    New cls_FMS_JournalDetail With {.GL_AccountID = lBankID, .Amount = -5000, .Description = "Bank"}}
+        Dim excError As Exception = Nothing
+
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsPayroll_BAS.SaveManualBAS(typJournal, excError, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        ' Only the wages line has a payroll BAS category; a profit and loss account's amount enters with its sign turned.
+        Dim typEntry As cls_FMS_BAS_ManualEntry = clsManualBAS.GetFMS_BAS_ManualEntry(CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_BAS_ManualEntry]").Rows(0)(0)), typConnection)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_ManualEntry]").Rows.Count)
+        Assert.Equal("Payroll Journal No. GJ0007", typEntry.DocNo)
+        Assert.Equal(-5000.0, typEntry.GrossAmount)
+        Assert.Equal(lCategoryID, typEntry.BASCategoryID)
+        Assert.Equal(typYear.BAS_Calendar(2).ID, typEntry.BASPeriodID)
+        Assert.True(clsPayroll_BAS.CancelManualBAS(typJournal, typConnection))
+        Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_ManualEntry]").Rows)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
