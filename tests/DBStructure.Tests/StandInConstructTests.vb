@@ -139,38 +139,6 @@ Public Class StandInConstructTests
     End Sub
 
     <Fact>
-    Public Sub TemporaryTableTakesAGroupedSelectAndFeedsTheSnapshotLines()
-        ' In clsStockSnapshot's form (its rollbacks, clsStockSnapshot.vb:1173-1267, are reached only through a job that stops
-        ' before them): SELECT ... INTO #T, INSERT ... FROM #T, UPDATE ... JOIN #T, DROP TABLE #T, twice in one connection.
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Dim sMove As String = "INSERT INTO [WMS_StockTransaction] ([DocumentDate], [PrincipalID], [WarehouseID], [BinLocationID], [ProductID], [Qty]) VALUES (@At, 5, 3, 7, @ProductID, @Qty)"
-        For Each aoMove In {New Object() {11, 4}, New Object() {11, 2}, New Object() {12, 3}}
-            Assert.True(dbc.ExecSQL(sMove, New Hashtable From {{"@At", #3/10/2026#}, {"@ProductID", aoMove(0)}, {"@Qty", aoMove(1)}}))
-        Next
-        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_StockSnapshotDetail] ([StockSnapshotID], [BinLocationID], [ProductID], [SOHQty], [PrincipalID]) VALUES (9, 7, 11, 10, 5)"))
-        Dim sRollback As String = " SELECT SUM(WMS_StockTransaction.Qty * -1) AS Qty, WMS_StockTransaction.BinLocationID, WMS_StockTransaction.ProductID, WMS_StockTransaction.UseByDate, WMS_StockTransaction.PrincipalID" &
-                                  " INTO #ReceiptTransaction FROM WMS_StockTransaction WHERE WMS_StockTransaction.DocumentDate > @Date AND WMS_StockTransaction.PrincipalID = 5" &
-                                  " GROUP BY WMS_StockTransaction.BinLocationID, WMS_StockTransaction.ProductID, WMS_StockTransaction.UseByDate, WMS_StockTransaction.PrincipalID" &
-                                  " INSERT INTO WMS_StockSnapshotDetail (StockSnapshotID, BinLocationID, ProductID, SOHQty, PrincipalID)" &
-                                  " SELECT 9, ReceiptTransaction.BinLocationID, ReceiptTransaction.ProductID, 0, ReceiptTransaction.PrincipalID FROM #ReceiptTransaction As ReceiptTransaction" &
-                                  " LEFT JOIN WMS_StockSnapshotDetail ON ReceiptTransaction.BinLocationID = WMS_StockSnapshotDetail.BinLocationID AND ReceiptTransaction.ProductID = WMS_StockSnapshotDetail.ProductID" &
-                                  " AND ISNULL(ReceiptTransaction.UseByDate, '1900-01-01') = ISNULL(WMS_StockSnapshotDetail.UseByDate, '1900-01-01') AND WMS_StockSnapshotDetail.StockSnapshotID = 9" &
-                                  " WHERE WMS_StockSnapshotDetail.ID IS NULL" &
-                                  " UPDATE WMS_StockSnapshotDetail SET SOHQty = SOHQty + StockTransaction.Qty FROM WMS_StockSnapshotDetail" &
-                                  " INNER JOIN #ReceiptTransaction AS StockTransaction ON StockTransaction.BinLocationID = WMS_StockSnapshotDetail.BinLocationID AND StockTransaction.ProductID = WMS_StockSnapshotDetail.ProductID" &
-                                  " WHERE StockSnapshotID = 9" &
-                                  " DROP TABLE #ReceiptTransaction "
-        Dim sLines As String = "SELECT [ProductID], CAST([SOHQty] AS INT) FROM [WMS_StockSnapshotDetail] WHERE [StockSnapshotID] = 9 ORDER BY [ProductID]"
-
-        Assert.True(dbc.ExecTransaction(sRollback, New Hashtable From {{"@Date", #3/1/2026#}}))
-        Assert.Equal("11|4;12|-3", String.Join(";", dbc.GetDataTable(sLines).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
-        ' The table went with DROP TABLE: the next pass makes it again.
-        Assert.True(dbc.ExecTransaction(sRollback, New Hashtable From {{"@Date", #3/20/2026#}}))
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
-    <Fact>
     Public Sub ATableFunctionTheDatabaseLacksIsNamedInTheError()
         ' SELECT * FROM dbo.F(...) where db/schema.sql defines no F: the error names it.
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()

@@ -1,0 +1,82 @@
+''' <summary>
+''' The T-SQL that src/ sends and SQL Server runs, each construct through the call that sends it, on a fresh
+''' stand-in database: temporary tables, DATEPART, FOR XML PATH('') with STUFF, CONVERT's styles.
+''' </summary>
+Public Class StandInTests2
+
+    ''' <summary>A product stored in cartons of 10 (0.5 m³ a carton), 170 on hand in a bin of warehouse 2 for principal 4; the product and bin IDs.</summary>
+    Private Shared Function SeedStoredProduct(ByVal typConnection As clsConnectionVars) As Hashtable
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code]) VALUES (2, 'A01')"))
+            Dim colStock As New Hashtable From {{"@BinID", .Identity}}
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID], [Storage_UOMID]) VALUES ('RICE', 'Rice', 5, 6)"))
+            colStock("@ProductID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty], [Volume]) VALUES (@ProductID, 6, 10, 0.5)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (4, 2, @ProductID, @BinID, '', 170)", colStock))
+            colStock("@BatchBinID") = .Identity
+            Return colStock
+        End With
+    End Function
+
+    Private Shared Function AddStockTransaction(ByVal typConnection As clsConnectionVars, ByVal colStock As Hashtable, ByVal dQty As Decimal, ByVal dteAt As Date, ByVal eType As StockTransType) As Long
+        Dim colTransaction As New Hashtable(colStock) From {{"@Qty", dQty}, {"@At", dteAt}, {"@Type", CInt(eType)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_StockTransaction] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [Qty], [DocumentDate], [TransactionType]) VALUES (4, 2, @ProductID, @BinID, '', @Qty, @At, @Type)", colTransaction))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A snapshot header for principal 4's warehouse 2 on 3 March 2024 and a job building its lines by the cubic method.</summary>
+    Private Shared Function CreateCubicSnapshot(ByVal typConnection As clsConnectionVars) As Long
+        Dim typSnapshot As New cls_WMS_StockSnapshot With {.PrincipalID = 4, .WarehouseID = 2, .EffectiveDate = #3/3/2024#}
+        Assert.True(clsStockSnapshot.InsertSnapshot(typSnapshot, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim typPrincipal As New cls_WMS_Principal With {.ID = 4, .StorageCalcMethodID = TestDatabase.AddParam(typConnection, "STORAGE_CALC_TYPE", "CUBIC", eStorageCalcType.Cubic)}
+
+        Assert.True(New clsStockSnapshot().CreateSnapshotDetailsByReceiptDate(typSnapshot.ID, typPrincipal, 2, #3/3/2024#, False, False, typConnection, False, False, New clsDefaultValueVar(typConnection, "STORAGE")), typConnection.chlHandler.GetMessageHistory() & typConnection.dbcConnector.GetErrorException?.ToString())
+        Return typSnapshot.ID
+    End Function
+
+    Private Shared Function SnapshotSummary(ByVal typConnection As clsConnectionVars, ByVal lSnapshotID As Long) As String
+        Dim dtbSummary As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [SOHQuantity], [TotalCubic], [UOMID] FROM [WMS_StockSnapshotSummary] WHERE [StockSnapshotID] = @ID", New Hashtable From {{"@ID", lSnapshotID}})
+        Return String.Join(";", dtbSummary.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", CDec(r(0)), CDec(r(1)), CLng(r(2)))))
+    End Function
+
+    <Fact>
+    Public Sub StorageSnapshotByCubicRollsStockBackToItsDateAndAddsBackTheWeeksDespatches()
+        ' CreateSnapshotDetailsByReceiptDate with transactions not linked to receipts: RollbackStockToStorageDateWithoutReceiptDates
+        ' (SELECT ... INTO #ReceiptTransaction, INSERT/UPDATE from it, DROP TABLE, twice), then the cubic summary.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colStock As Hashtable = SeedStoredProduct(typConnection)
+        AddStockTransaction(typConnection, colStock, 20, #3/5/2024#, StockTransType.STOCKRECEIPT)
+        AddStockTransaction(typConnection, colStock, -30, #3/2/2024#, StockTransType.STOCKDESPATCH)
+        Dim lSnapshotID As Long = CreateCubicSnapshot(typConnection)
+
+        ' 170 - 20 received after the date + 30 despatched in the week = 180, in cartons 18, 9 m³.
+        Assert.Equal("18|9|6", SnapshotSummary(typConnection, lSnapshotID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StorageSnapshotByReceiptDateChargesOnlyStockPastItsFreeDays()
+        ' Every transaction of the period linked to a receipt: RollbackStockToStorageDateWithReceiptDates (SELECT ... INTO
+        ' #ReceiptTransaction joined to the receipts, INSERT/UPDATE from it, DROP TABLE, twice); a line per receipt date.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colStock As Hashtable = SeedStoredProduct(typConnection)
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("UPDATE [Product] SET [FreeStorageDays] = 10 WHERE [ID] = @ProductID", colStock))
+        ' The bin's receipts: 80 left of 1 February's (20 of it despatched on 5 March) and 70 received on 1 March.
+        Dim sReceipt As String = "INSERT INTO [WMS_ProdWHBatchBinReceipt] ([ProdWHBatchBinID], [ReceiptDate], [SOHQty]) VALUES (@BatchBinID, @At, @Qty)"
+        Dim sLink As String = "INSERT INTO [WMS_ProdWHBatchBinReceiptTransaction] ([ProdWHBatchBinReceiptID], [StockTransactionID], [SOHQty]) VALUES (@ReceiptID, @TransactionID, @Qty)"
+        Assert.True(dbc.ExecSQL(sReceipt, New Hashtable(colStock) From {{"@At", #2/1/2024#}, {"@Qty", 80}}))
+        Dim lFebruaryID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL(sReceipt, New Hashtable(colStock) From {{"@At", #3/1/2024#}, {"@Qty", 70}}))
+        Dim lMarchID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL(sLink, New Hashtable From {{"@ReceiptID", lMarchID}, {"@TransactionID", AddStockTransaction(typConnection, colStock, 70, #3/1/2024#, StockTransType.STOCKRECEIPT)}, {"@Qty", 70}}))
+        Assert.True(dbc.ExecSQL(sLink, New Hashtable From {{"@ReceiptID", lFebruaryID}, {"@TransactionID", AddStockTransaction(typConnection, colStock, -20, #3/5/2024#, StockTransType.STOCKDESPATCH)}, {"@Qty", -20}}))
+
+        Dim lSnapshotID As Long = CreateCubicSnapshot(typConnection)
+
+        ' 1 February's 100 on the 3rd (80 + the 20 despatched after it), 10 cartons; 1 March's 70 are within their free days.
+        Assert.Equal("10|5|6", SnapshotSummary(typConnection, lSnapshotID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
