@@ -24,11 +24,11 @@ Public Class StandInTests2
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>A snapshot header for principal 4's warehouse 2 on 3 March 2024 and a job building its lines by the cubic method.</summary>
-    Private Shared Function CreateCubicSnapshot(ByVal typConnection As clsConnectionVars) As Long
+    ''' <summary>A snapshot header for principal 4's warehouse 2 on 3 March 2024 and a job building its lines by the given method (cubic unless told).</summary>
+    Private Shared Function CreateSnapshot(ByVal typConnection As clsConnectionVars, Optional ByVal eMethod As eStorageCalcType = eStorageCalcType.Cubic) As Long
         Dim typSnapshot As New cls_WMS_StockSnapshot With {.PrincipalID = 4, .WarehouseID = 2, .EffectiveDate = #3/3/2024#}
         Assert.True(clsStockSnapshot.InsertSnapshot(typSnapshot, typConnection), typConnection.chlHandler.GetMessageHistory())
-        Dim typPrincipal As New cls_WMS_Principal With {.ID = 4, .StorageCalcMethodID = TestDatabase.AddParam(typConnection, "STORAGE_CALC_TYPE", "CUBIC", eStorageCalcType.Cubic)}
+        Dim typPrincipal As New cls_WMS_Principal With {.ID = 4, .StorageCalcMethodID = TestDatabase.AddParam(typConnection, "STORAGE_CALC_TYPE", eMethod.ToString(), eMethod)}
 
         Assert.True(New clsStockSnapshot().CreateSnapshotDetailsByReceiptDate(typSnapshot.ID, typPrincipal, 2, #3/3/2024#, False, False, typConnection, False, False, New clsDefaultValueVar(typConnection, "STORAGE")), typConnection.chlHandler.GetMessageHistory() & typConnection.dbcConnector.GetErrorException?.ToString())
         Return typSnapshot.ID
@@ -47,7 +47,7 @@ Public Class StandInTests2
         Dim colStock As Hashtable = SeedStoredProduct(typConnection)
         AddStockTransaction(typConnection, colStock, 20, #3/5/2024#, StockTransType.STOCKRECEIPT)
         AddStockTransaction(typConnection, colStock, -30, #3/2/2024#, StockTransType.STOCKDESPATCH)
-        Dim lSnapshotID As Long = CreateCubicSnapshot(typConnection)
+        Dim lSnapshotID As Long = CreateSnapshot(typConnection)
 
         ' 170 - 20 received after the date + 30 despatched in the week = 180, in cartons 18, 9 m³.
         Assert.Equal("18|9|6", SnapshotSummary(typConnection, lSnapshotID))
@@ -72,10 +72,34 @@ Public Class StandInTests2
         Assert.True(dbc.ExecSQL(sLink, New Hashtable From {{"@ReceiptID", lMarchID}, {"@TransactionID", AddStockTransaction(typConnection, colStock, 70, #3/1/2024#, StockTransType.STOCKRECEIPT)}, {"@Qty", 70}}))
         Assert.True(dbc.ExecSQL(sLink, New Hashtable From {{"@ReceiptID", lFebruaryID}, {"@TransactionID", AddStockTransaction(typConnection, colStock, -20, #3/5/2024#, StockTransType.STOCKDESPATCH)}, {"@Qty", -20}}))
 
-        Dim lSnapshotID As Long = CreateCubicSnapshot(typConnection)
+        Dim lSnapshotID As Long = CreateSnapshot(typConnection)
 
         ' 1 February's 100 on the 3rd (80 + the 20 despatched after it), 10 cartons; 1 March's 70 are within their free days.
         Assert.Equal("10|5|6", SnapshotSummary(typConnection, lSnapshotID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StorageSnapshotByActualPalletsCountsThePackagesHeldOnItsDate()
+        ' RollbackStockPalletsToStorageDate: SELECT ... INTO #TransactionPackages, INSERT/UPDATE/DELETE from it, DROP TABLE.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colStock As Hashtable = SeedStoredProduct(typConnection)
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        ' Three packages: one held throughout, one despatched on 5 March, one received on 4 March.
+        For Each aoPackage In {New Object() {0, 10, Nothing}, New Object() {1, 8, #3/5/2024#}, New Object() {0, 5, #3/4/2024#}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PrincipalID], [WarehouseID], [BinLocationID], [IsDespatched]) VALUES (4, 2, @BinID, @Despatched)", New Hashtable(colStock) From {{"@Despatched", aoPackage(0)}}))
+            Dim colPackage As New Hashtable(colStock) From {{"@PackageID", dbc.Identity}, {"@Qty", aoPackage(1)}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PackageLine] ([PackageID], [ProductID], [Quantity]) VALUES (@PackageID, @ProductID, @Qty)", colPackage))
+            If aoPackage(2) IsNot Nothing Then
+                Dim lTransactionID As Long = AddStockTransaction(typConnection, colStock, If(CInt(aoPackage(0)) = 1, -8, 5), CDate(aoPackage(2)), If(CInt(aoPackage(0)) = 1, StockTransType.STOCKDESPATCH, StockTransType.STOCKRECEIPT))
+                Assert.True(dbc.ExecSQL("UPDATE [WMS_StockTransaction] SET [PackageID] = @PackageID WHERE [ID] = @ID", New Hashtable(colPackage) From {{"@ID", lTransactionID}}))
+            End If
+        Next
+
+        Dim lSnapshotID As Long = CreateSnapshot(typConnection, eStorageCalcType.ActualPallets)
+
+        ' Held on the 3rd: the first two.
+        Assert.Equal(2D, CDec(dbc.GetDataTable("SELECT [ChargePallets] FROM [WMS_StockSnapshotSummary] WHERE [StockSnapshotID] = @ID", New Hashtable From {{"@ID", lSnapshotID}}).Rows.Cast(Of DataRow).Single()(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
