@@ -103,4 +103,34 @@ Public Class StandInTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub StocktakeCountedBelowItsWorkInProgressPostsBothAdjustmentsOnTheDayItWasTaken()
+        ' UpdateStocktakeVariance with DO_NOT_COUNT_WIP: each adjustment's DocumentDate is CAST(DATEPART(YEAR, ...) + '-' +
+        ' DATEPART(Month, ...) + '-' + DATEPART(Day, ...) AS DateTime), of the stocktake's column and of a variable set from it.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ProductTests.AddPreference(typConnection, "STOCKTAKE", clsDefaultValueVar.DefaultVar.DO_NOT_COUNT_WIP, clsYesNoVar.Yes(typConnection))
+        TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "UPDATED", eStocktakeStatus.Updated)
+        Dim colStock As New Hashtable From {{"@StatusID", TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "ENTRY_COMPLETED", eStocktakeStatus.EntryCompleted)}, {"@Taken", #3/5/2024 2:30:00 PM#}}
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [WIPBinLocationID]) VALUES ('WH1', 'Counted warehouse', 9)"))
+            colStock("@WarehouseID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES ('PEAR', 'Pear', 4)"))
+            colStock("@ProductID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, 4, 1)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([WarehouseID], [ProductID], [BinLocationID], [SOHQty]) VALUES (@WarehouseID, @ProductID, 3, 10)", colStock))
+            colStock("@BinID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Stocktake] ([Description], [SnapshotNo], [WarehouseID], [StocktakeStatusID], [DateCreated]) VALUES ('Bin 3', 'ST1', @WarehouseID, @StatusID, @Taken)", colStock))
+            colStock("@StocktakeID") = .Identity
+            ' 10 on hand, 6 of them in work in progress, 4 counted.
+            Assert.True(.ExecSQL("INSERT INTO [StocktakeLine] ([StocktakeID], [WHBatchBinID], [WarehouseID], [BinLocationID], [ProductID], [SOHQty], [WIPQty], [CountQty]) VALUES (@StocktakeID, @BinID, @WarehouseID, 3, @ProductID, 10, 6, 4)", colStock))
+        End With
+
+        Assert.True(clsStocktake.UpdateStocktakeVariance(CLng(colStock("@StocktakeID")), typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' The 4 not in work in progress come off bin 3, the 2 of it not counted off the WIP bin, both dated 5 March.
+        Dim dtbAdjustments As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [BinLocationID], [Qty], [DocumentDate] FROM [WMS_StockTransaction] WHERE [ReferenceID] = @StocktakeID ORDER BY [BinLocationID]", colStock)
+        Assert.Equal("3|-4|2024-03-05 00:00;9|-2|2024-03-05 00:00", String.Join(";", dtbAdjustments.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r(0), CDec(r(1)), CDate(r(2)).ToString("yyyy-MM-dd HH:mm")))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
