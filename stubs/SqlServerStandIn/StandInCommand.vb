@@ -156,7 +156,10 @@ Public Class StandInCommand
                                 oValue = cmd.ExecuteScalar()
                             End Using
                         End If
-                        dicVariables(kv.Key) = If(oValue, DBNull.Value)
+                        If st.Kind = StatementKind.DeclareVariables Then
+                            If st.IntegerVariables.Contains(kv.Key) Then Database.IntegerVariables.Add(kv.Key) Else Database.IntegerVariables.Remove(kv.Key)
+                        End If
+                        dicVariables(kv.Key) = Database.AsDeclared(kv.Key, If(oValue, DBNull.Value))
                     Next
                 Case StatementKind.Sql
                     Dim asProbe As String() = ProbeTypes(st, dicVariables)
@@ -264,7 +267,7 @@ Public Class StandInCommand
                 If cur.Rows Is Nothing Then Throw New InvalidOperationException("The cursor is not open.")
                 If cur.NextRow < cur.Rows.Count Then
                     For k As Integer = 0 To st.Variables.Count - 1
-                        dicVariables(st.Variables(k).Key) = cur.Rows(cur.NextRow)(k)
+                        dicVariables(st.Variables(k).Key) = Database.AsDeclared(st.Variables(k).Key, cur.Rows(cur.NextRow)(k))
                     Next
                     cur.NextRow += 1
                     dicVariables(TSqlBatch.FetchStatus) = 0L
@@ -433,7 +436,7 @@ Public Class StandInCommand
     ''' <summary>The .NET type of a T-SQL type's values, as the provider gives a table's column of that type; Nothing for others.</summary>
     Private Shared Function ClrType(sType As String) As Type
         If sType Is Nothing Then Return Nothing
-        Dim sName As String = sType.Split("("c)(0).Replace("[", "").Replace("]", "").Trim().ToUpperInvariant()
+        Dim sName As String = sType.Split("("c)(0).Replace("[", "").Replace("]", "").Trim().Split(" "c)(0).ToUpperInvariant()
         Select Case sName
             Case "DATETIME", "DATETIME2", "SMALLDATETIME", "DATE" : Return GetType(DateTime)
             Case "INT" : Return GetType(Integer)

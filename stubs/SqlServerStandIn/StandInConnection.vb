@@ -128,6 +128,14 @@ Friend Class StandInDatabase
     Friend ReadOnly Transactions As New List(Of StandInTransaction)
     ''' <summary>The T-SQL variables of the statement that runs now (TSqlVarSet and TSqlVarGet use them).</summary>
     Friend Variables As Dictionary(Of String, Object)
+    ''' <summary>The variables last declared with a whole-number type: a value set to one drops its fraction, as SQL Server's conversion does.</summary>
+    Friend ReadOnly IntegerVariables As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
+    ''' <summary>The value as the variable holds it: a whole-number variable drops a number's fraction (1.0 from a DECIMAL column is 1).</summary>
+    Friend Function AsDeclared(sVariable As String, oValue As Object) As Object
+        If TypeOf oValue Is Double AndAlso IntegerVariables.Contains(sVariable) Then Return CLng(Math.Truncate(CDbl(oValue)))
+        Return oValue
+    End Function
     Private _iSavepoint As Integer
 
     Private Sub New(sFile As String)

@@ -68,6 +68,8 @@ Friend Class TSqlStatement
     Public Sql As String
     ''' <summary>For DECLARE and SET: each variable with the SQLite expression giving its value (Nothing: NULL).</summary>
     Public Variables As New List(Of KeyValuePair(Of String, String))
+    ''' <summary>For DECLARE: the variables declared with a whole-number type (INT, BIGINT, SMALLINT, TINYINT).</summary>
+    Public IntegerVariables As New List(Of String)
     ''' <summary>For IF: the statements run when the condition (Sql, a SELECT giving 1 or 0) holds, and the others.</summary>
     Public ThenPart As New List(Of TSqlStatement)
     Public ElsePart As New List(Of TSqlStatement)
@@ -491,6 +493,9 @@ Friend Module TSqlBatch
                 Dim iEquals = lstPart.FindIndex(Function(t) t.IsSymbol("="))
                 If iEquals >= 0 Then sValue = Rewrite(lstPart.GetRange(iEquals + 1, lstPart.Count - iEquals - 1))
                 st.Variables.Add(New KeyValuePair(Of String, String)(lstPart(iVar).Text, sValue))
+                Dim iType = NextSignificant(lstPart, iVar)
+                If iType >= 0 AndAlso lstPart(iType).IsWord("AS") Then iType = NextSignificant(lstPart, iType)
+                If iType >= 0 AndAlso lstPart(iType).IsWord("INT", "BIGINT", "SMALLINT", "TINYINT") Then st.IntegerVariables.Add(lstPart(iVar).Text)
             Next
             Return st
         End If
@@ -1735,6 +1740,8 @@ Friend Module TSqlBatch
     ''' In CREATE TABLE: an IDENTITY column becomes SQLite's INTEGER PRIMARY KEY AUTOINCREMENT, and text
     ''' columns compare without case, as under SQL Server's default collation.
     ''' </summary>
+    Private ReadOnly _DecimalTypes As String() = {"DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY"}
+
     Private Sub RewriteColumns(lst As List(Of Token))
         Dim iOpen = lst.FindIndex(Function(t) t.IsSymbol("("))
         If iOpen < 0 Then Exit Sub
@@ -1782,6 +1789,9 @@ Friend Module TSqlBatch
                 lst.Insert(iType, New Token(TokenKind.Word, "INTEGER"))
             ElseIf lst(iType).IsWord(_TextTypes) Then
                 lst.Insert(iTypeEnd + 1, New Token(TokenKind.Word, " COLLATE NOCASE"))
+            ElseIf lst(iType).IsWord(_DecimalTypes) Then
+                ' DECIMAL(p,s) REAL: SQLite keeps the values as REAL, not a whole one as INTEGER, so that 150 / 40 is 3.75 as in SQL Server.
+                lst.Insert(iType + 1, New Token(TokenKind.Word, " REAL"))
             End If
         Next
     End Sub

@@ -323,7 +323,7 @@ Public Class TSqlVarSet
     Private ReadOnly _dbOwner As StandInDatabase = StandInDatabase.Opening
 
     Public Overrides Function Invoke(args() As Object) As Object
-        _dbOwner.Variables(Convert.ToString(args(0))) = If(args(1), DBNull.Value)
+        _dbOwner.Variables(Convert.ToString(args(0))) = _dbOwner.AsDeclared(Convert.ToString(args(0)), If(args(1), DBNull.Value))
         Return args(1)
     End Function
 End Class

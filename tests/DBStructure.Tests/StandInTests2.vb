@@ -4,14 +4,14 @@
 ''' </summary>
 Public Class StandInTests2
 
-    ''' <summary>A product stored in cartons of 10 (0.5 m³ a carton), 170 on hand in a bin of warehouse 2 for principal 4; the product and bin IDs.</summary>
+    ''' <summary>A product stored in cartons of 40 (0.5 m³ a carton), 170 on hand in a bin of warehouse 2 for principal 4; the product and bin IDs.</summary>
     Private Shared Function SeedStoredProduct(ByVal typConnection As clsConnectionVars) As Hashtable
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code]) VALUES (2, 'A01')"))
             Dim colStock As New Hashtable From {{"@BinID", .Identity}}
             Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID], [Storage_UOMID]) VALUES ('RICE', 'Rice', 5, 6)"))
             colStock("@ProductID") = .Identity
-            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty], [Volume]) VALUES (@ProductID, 6, 10, 0.5)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty], [Volume]) VALUES (@ProductID, 6, 40, 0.5)", colStock))
             Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (4, 2, @ProductID, @BinID, '', 170)", colStock))
             colStock("@BatchBinID") = .Identity
             Return colStock
@@ -49,8 +49,8 @@ Public Class StandInTests2
         AddStockTransaction(typConnection, colStock, -30, #3/2/2024#, StockTransType.STOCKDESPATCH)
         Dim lSnapshotID As Long = CreateSnapshot(typConnection)
 
-        ' 170 - 20 received after the date + 30 despatched in the week = 180, in cartons 18, 9 m³.
-        Assert.Equal("18|9|6", SnapshotSummary(typConnection, lSnapshotID))
+        ' 170 - 20 received after the date + 30 despatched in the week = 180, in cartons 4.5 (decimal division), 2.25 m³.
+        Assert.Equal("4.5|2.25|6", SnapshotSummary(typConnection, lSnapshotID))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -74,8 +74,8 @@ Public Class StandInTests2
 
         Dim lSnapshotID As Long = CreateSnapshot(typConnection)
 
-        ' 1 February's 100 on the 3rd (80 + the 20 despatched after it), 10 cartons; 1 March's 70 are within their free days.
-        Assert.Equal("10|5|6", SnapshotSummary(typConnection, lSnapshotID))
+        ' 1 February's 100 on the 3rd (80 + the 20 despatched after it), 2.5 cartons; 1 March's 70 are within their free days.
+        Assert.Equal("2.5|1.25|6", SnapshotSummary(typConnection, lSnapshotID))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
