@@ -1,0 +1,136 @@
+''' <summary>
+''' The T-SQL that src/ sends and SQL Server runs, each construct through the call that sends it, on a fresh
+''' stand-in database: temporary tables, DATEPART, FOR XML PATH('') with STUFF, CONVERT's styles.
+''' </summary>
+Public Class StandInTests2
+
+    ''' <summary>A product stored in cartons of 40 (0.5 m³ a carton), 170 on hand in a bin of warehouse 2 for principal 4; the product and bin IDs.</summary>
+    Private Shared Function SeedStoredProduct(ByVal typConnection As clsConnectionVars) As Hashtable
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code]) VALUES (2, 'A01')"))
+            Dim colStock As New Hashtable From {{"@BinID", .Identity}}
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID], [Storage_UOMID]) VALUES ('RICE', 'Rice', 5, 6)"))
+            colStock("@ProductID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty], [Volume]) VALUES (@ProductID, 6, 40, 0.5)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (4, 2, @ProductID, @BinID, '', 170)", colStock))
+            colStock("@BatchBinID") = .Identity
+            Return colStock
+        End With
+    End Function
+
+    Private Shared Function AddStockTransaction(ByVal typConnection As clsConnectionVars, ByVal colStock As Hashtable, ByVal dQty As Decimal, ByVal dteAt As Date, ByVal eType As StockTransType) As Long
+        Dim colTransaction As New Hashtable(colStock) From {{"@Qty", dQty}, {"@At", dteAt}, {"@Type", CInt(eType)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_StockTransaction] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [Qty], [DocumentDate], [TransactionType]) VALUES (4, 2, @ProductID, @BinID, '', @Qty, @At, @Type)", colTransaction))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>A snapshot header for principal 4's warehouse 2 on 3 March 2024 and a job building its lines by the given method (cubic unless told).</summary>
+    Private Shared Function CreateSnapshot(ByVal typConnection As clsConnectionVars, Optional ByVal eMethod As eStorageCalcType = eStorageCalcType.Cubic) As Long
+        Dim typSnapshot As New cls_WMS_StockSnapshot With {.PrincipalID = 4, .WarehouseID = 2, .EffectiveDate = #3/3/2024#}
+        Assert.True(clsStockSnapshot.InsertSnapshot(typSnapshot, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim typPrincipal As New cls_WMS_Principal With {.ID = 4, .StorageCalcMethodID = TestDatabase.AddParam(typConnection, "STORAGE_CALC_TYPE", eMethod.ToString(), eMethod)}
+
+        Assert.True(New clsStockSnapshot().CreateSnapshotDetailsByReceiptDate(typSnapshot.ID, typPrincipal, 2, #3/3/2024#, False, False, typConnection, False, False, New clsDefaultValueVar(typConnection, "STORAGE")), typConnection.chlHandler.GetMessageHistory() & typConnection.dbcConnector.GetErrorException?.ToString())
+        Return typSnapshot.ID
+    End Function
+
+    Private Shared Function SnapshotSummary(ByVal typConnection As clsConnectionVars, ByVal lSnapshotID As Long) As String
+        Dim dtbSummary As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [SOHQuantity], [TotalCubic], [UOMID] FROM [WMS_StockSnapshotSummary] WHERE [StockSnapshotID] = @ID", New Hashtable From {{"@ID", lSnapshotID}})
+        Return String.Join(";", dtbSummary.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", CDec(r(0)), CDec(r(1)), CLng(r(2)))))
+    End Function
+
+    <Fact>
+    Public Sub StorageSnapshotByCubicRollsStockBackToItsDateAndAddsBackTheWeeksDespatches()
+        ' CreateSnapshotDetailsByReceiptDate with transactions not linked to receipts: RollbackStockToStorageDateWithoutReceiptDates
+        ' (SELECT ... INTO #ReceiptTransaction, INSERT/UPDATE from it, DROP TABLE, twice), then the cubic summary.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colStock As Hashtable = SeedStoredProduct(typConnection)
+        AddStockTransaction(typConnection, colStock, 20, #3/5/2024#, StockTransType.STOCKRECEIPT)
+        AddStockTransaction(typConnection, colStock, -30, #3/2/2024#, StockTransType.STOCKDESPATCH)
+        Dim lSnapshotID As Long = CreateSnapshot(typConnection)
+
+        ' 170 - 20 received after the date + 30 despatched in the week = 180, in cartons 4.5 (decimal division), 2.25 m³.
+        Assert.Equal("4.5|2.25|6", SnapshotSummary(typConnection, lSnapshotID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StorageSnapshotByReceiptDateChargesOnlyStockPastItsFreeDays()
+        ' Every transaction of the period linked to a receipt: RollbackStockToStorageDateWithReceiptDates (SELECT ... INTO
+        ' #ReceiptTransaction joined to the receipts, INSERT/UPDATE from it, DROP TABLE, twice); a line per receipt date.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colStock As Hashtable = SeedStoredProduct(typConnection)
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("UPDATE [Product] SET [FreeStorageDays] = 10 WHERE [ID] = @ProductID", colStock))
+        ' The bin's receipts: 80 left of 1 February's (20 of it despatched on 5 March) and 70 received on 1 March.
+        Dim sReceipt As String = "INSERT INTO [WMS_ProdWHBatchBinReceipt] ([ProdWHBatchBinID], [ReceiptDate], [SOHQty]) VALUES (@BatchBinID, @At, @Qty)"
+        Dim sLink As String = "INSERT INTO [WMS_ProdWHBatchBinReceiptTransaction] ([ProdWHBatchBinReceiptID], [StockTransactionID], [SOHQty]) VALUES (@ReceiptID, @TransactionID, @Qty)"
+        Assert.True(dbc.ExecSQL(sReceipt, New Hashtable(colStock) From {{"@At", #2/1/2024#}, {"@Qty", 80}}))
+        Dim lFebruaryID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL(sReceipt, New Hashtable(colStock) From {{"@At", #3/1/2024#}, {"@Qty", 70}}))
+        Dim lMarchID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL(sLink, New Hashtable From {{"@ReceiptID", lMarchID}, {"@TransactionID", AddStockTransaction(typConnection, colStock, 70, #3/1/2024#, StockTransType.STOCKRECEIPT)}, {"@Qty", 70}}))
+        Assert.True(dbc.ExecSQL(sLink, New Hashtable From {{"@ReceiptID", lFebruaryID}, {"@TransactionID", AddStockTransaction(typConnection, colStock, -20, #3/5/2024#, StockTransType.STOCKDESPATCH)}, {"@Qty", -20}}))
+
+        Dim lSnapshotID As Long = CreateSnapshot(typConnection)
+
+        ' 1 February's 100 on the 3rd (80 + the 20 despatched after it), 2.5 cartons; 1 March's 70 are within their free days.
+        Assert.Equal("2.5|1.25|6", SnapshotSummary(typConnection, lSnapshotID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StorageSnapshotByActualPalletsCountsThePackagesHeldOnItsDate()
+        ' RollbackStockPalletsToStorageDate: SELECT ... INTO #TransactionPackages, INSERT/UPDATE/DELETE from it, DROP TABLE.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colStock As Hashtable = SeedStoredProduct(typConnection)
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        ' Three packages: one held throughout, one despatched on 5 March, one received on 4 March.
+        For Each aoPackage In {New Object() {0, 10, Nothing}, New Object() {1, 8, #3/5/2024#}, New Object() {0, 5, #3/4/2024#}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PrincipalID], [WarehouseID], [BinLocationID], [IsDespatched]) VALUES (4, 2, @BinID, @Despatched)", New Hashtable(colStock) From {{"@Despatched", aoPackage(0)}}))
+            Dim colPackage As New Hashtable(colStock) From {{"@PackageID", dbc.Identity}, {"@Qty", aoPackage(1)}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PackageLine] ([PackageID], [ProductID], [Quantity]) VALUES (@PackageID, @ProductID, @Qty)", colPackage))
+            If aoPackage(2) IsNot Nothing Then
+                Dim lTransactionID As Long = AddStockTransaction(typConnection, colStock, If(CInt(aoPackage(0)) = 1, -8, 5), CDate(aoPackage(2)), If(CInt(aoPackage(0)) = 1, StockTransType.STOCKDESPATCH, StockTransType.STOCKRECEIPT))
+                Assert.True(dbc.ExecSQL("UPDATE [WMS_StockTransaction] SET [PackageID] = @PackageID WHERE [ID] = @ID", New Hashtable(colPackage) From {{"@ID", lTransactionID}}))
+            End If
+        Next
+
+        Dim lSnapshotID As Long = CreateSnapshot(typConnection, eStorageCalcType.ActualPallets)
+
+        ' Held on the 3rd: the first two.
+        Assert.Equal(2D, CDec(dbc.GetDataTable("SELECT [ChargePallets] FROM [WMS_StockSnapshotSummary] WHERE [StockSnapshotID] = @ID", New Hashtable From {{"@ID", lSnapshotID}}).Rows.Cast(Of DataRow).Single()(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StocktakeCountedBelowItsWorkInProgressPostsBothAdjustmentsOnTheDayItWasTaken()
+        ' UpdateStocktakeVariance with DO_NOT_COUNT_WIP: each adjustment's DocumentDate is CAST(DATEPART(YEAR, ...) + '-' +
+        ' DATEPART(Month, ...) + '-' + DATEPART(Day, ...) AS DateTime), of the stocktake's column and of a variable set from it.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ProductTests.AddPreference(typConnection, "STOCKTAKE", clsDefaultValueVar.DefaultVar.DO_NOT_COUNT_WIP, clsYesNoVar.Yes(typConnection))
+        TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "UPDATED", eStocktakeStatus.Updated)
+        Dim colStock As New Hashtable From {{"@StatusID", TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "ENTRY_COMPLETED", eStocktakeStatus.EntryCompleted)}, {"@Taken", #3/5/2024 2:30:00 PM#}}
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [WIPBinLocationID]) VALUES ('WH1', 'Counted warehouse', 9)"))
+            colStock("@WarehouseID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES ('PEAR', 'Pear', 4)"))
+            colStock("@ProductID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, 4, 1)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([WarehouseID], [ProductID], [BinLocationID], [SOHQty]) VALUES (@WarehouseID, @ProductID, 3, 10)", colStock))
+            colStock("@BinID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Stocktake] ([Description], [SnapshotNo], [WarehouseID], [StocktakeStatusID], [DateCreated]) VALUES ('Bin 3', 'ST1', @WarehouseID, @StatusID, @Taken)", colStock))
+            colStock("@StocktakeID") = .Identity
+            ' 10 on hand, 6 of them in work in progress, 4 counted.
+            Assert.True(.ExecSQL("INSERT INTO [StocktakeLine] ([StocktakeID], [WHBatchBinID], [WarehouseID], [BinLocationID], [ProductID], [SOHQty], [WIPQty], [CountQty]) VALUES (@StocktakeID, @BinID, @WarehouseID, 3, @ProductID, 10, 6, 4)", colStock))
+        End With
+
+        Assert.True(clsStocktake.UpdateStocktakeVariance(CLng(colStock("@StocktakeID")), typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' The 4 not in work in progress come off bin 3, the 2 of it not counted off the WIP bin, both dated 5 March.
+        Dim dtbAdjustments As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [BinLocationID], [Qty], [DocumentDate] FROM [WMS_StockTransaction] WHERE [ReferenceID] = @StocktakeID ORDER BY [BinLocationID]", colStock)
+        Assert.Equal("3|-4|2024-03-05 00:00;9|-2|2024-03-05 00:00", String.Join(";", dtbAdjustments.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r(0), CDec(r(1)), CDate(r(2)).ToString("yyyy-MM-dd HH:mm")))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
