@@ -6782,7 +6782,23 @@ CREATE TABLE [FML_TSTimeCardUpdateDetail] (
     [HoursAdded] FLOAT NOT NULL DEFAULT 0
 )
 GO
--- Trigger queues: consignment and manifest line changes waiting to be sent on.
+-- Trigger queues: changes logged against a record (a manifest line's new status: NewValue), and what has been done
+-- with them, for consignments and manifest lines (one row an action, TriggerActionEnum), and the manifest lines'
+-- changes consolidated a consignment and manifest at a time.
+CREATE TABLE [TriggerQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [FieldName] NVARCHAR(255) NULL,
+    [OldValue] NVARCHAR(255) NULL,
+    [NewValue] NVARCHAR(255) NULL,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [NumField3] INT NOT NULL DEFAULT 0,
+    [LogDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
 CREATE TABLE [TriggerQueue_Consignment] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [TriggerQueueID] INT NOT NULL DEFAULT 0,
@@ -6796,7 +6812,8 @@ CREATE TABLE [TriggerQueue_ManifestLine] (
     [ManifestLineID] INT NOT NULL DEFAULT 0,
     [CompletedFlag] INT NOT NULL DEFAULT 0,
     [CompletedDateTime] DATETIME NULL,
-    [ConsolidationGUID] NVARCHAR(255) NULL
+    [ConsolidationGUID] NVARCHAR(255) NULL,
+    [TriggerActionEnum] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [TriggerQueue_ManifestLines_Consolidated] (
@@ -6805,7 +6822,6 @@ CREATE TABLE [TriggerQueue_ManifestLines_Consolidated] (
     [ManifestID] INT NOT NULL DEFAULT 0,
     [ManifestType] INT NOT NULL DEFAULT 0,
     [ItemsAffected] NVARCHAR(255) NULL,
-    [NewStatusID] INT NOT NULL DEFAULT 0,
     [StatusChangedDateTime] DATETIME NULL,
     [CompletedFlag] INT NOT NULL DEFAULT 0,
     [CompletedDateTime] DATETIME NULL,

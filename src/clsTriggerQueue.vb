@@ -464,7 +464,7 @@ Public Class clsTriggerQueue
             sSQL.AppendLine(" , ManifestID ")
             sSQL.AppendLine(" , ManifestType ")
             sSQL.AppendLine(" , ItemsAffected ")
-            sSQL.AppendLine(" , NewStatusID ")
+            sSQL.AppendLine(" , NewStatus ")
             sSQL.AppendLine(" , StatusChangedDateTime ")
             sSQL.AppendLine(" , CompletedFlag ")
             sSQL.AppendLine(" , CompletedDateTime ")

@@ -1,4 +1,4 @@
-''' <summary>Transport tracking: consignments' planning rows put onto manifests, and the jobs a GPS system reports, on the stand-in database.</summary>
+''' <summary>Transport tracking: consignments' planning rows put onto manifests, manifest lines' status changes queued and consolidated, and the jobs a GPS system reports, on the stand-in database.</summary>
 Public Class TrackingTests
 
     ''' <summary>A TRACKING_STATUS row whose NumField1 holds the status's number; returns its ID.</summary>
@@ -167,6 +167,40 @@ Public Class TrackingTests
         ' A job without the GPS unit it is on is refused.
         Assert.False(clsGPSConsignment.InsertTMS_GPSConsignment(New cls_TMS_GPSConsignment With {.GPSConsignmentID = "CN000002"}, typConnection))
         Assert.Contains("[GPSUnitID] cannot be empty", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestLinesNewStatusIsConsolidatedAConsignmentAtATime()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lDeliveredID As Long = SeedStatus(typConnection, "DELIVERED", e_TrackingStatus.Delivered)
+        Dim lConsignmentID As Long
+        SeedPlanning(typConnection, "CN000001", lDeliveredID, 1, lConsignmentID)
+        Dim lManifestID As Long = NewManifest(typConnection)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID]) VALUES (@ID)", New Hashtable From {{"@ID", lConsignmentID}}))
+        Dim lLineID As Long = dbc.Identity
+        ' Items 1 and 2 of the consignment were delivered ten minutes ago; each change was logged.
+        For Each iItem As Integer In {1, 2}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo]) VALUES (@LineID, @ItemNo)", New Hashtable From {{"@LineID", lLineID}, {"@ItemNo", iItem}}))
+            Dim colLine As New Hashtable From {{"@ManifestID", lManifestID}, {"@ConsignmentID", lConsignmentID}, {"@ItemID", dbc.Identity}, {"@Type", CInt(e_ManifestType.Delivery)}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID], [ManifestType]) VALUES (@ManifestID, @ConsignmentID, @ItemID, @Type)", colLine))
+            Dim typChange As New cls_TriggerQueue With {.ReferenceTypeEnum = e_TriggerReferenceType.ManifestLine, .ReferenceID = dbc.Identity, .FieldName = "LineStatusID", .OldValue = "0", .NewValue = CStr(lDeliveredID), .LogDateTime = Now.AddMinutes(-10)}
+            Assert.True(clsTriggerQueue.InsertTriggerQueue(typChange, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Next
+        Assert.Equal(2, clsTriggerQueue.GetTriggerQueueCount(typConnection, e_TriggerReferenceType.ManifestLine, lDeliveredID, 5, e_ManifestType.Delivery))
+
+        ' The changes older than five minutes are taken and consolidated under one key.
+        Dim sGUID As String = Guid.NewGuid().ToString()
+        Assert.True(dbc.ExecSQL(clsTriggerQueue.GetSQL_InsertTriggerQueue_ManifestLine(typConnection, sGUID, e_TriggerReferenceType.ManifestLine, lDeliveredID, e_ManifestType.Delivery, 5) & vbNewLine &
+                                clsTriggerQueue.GetSQL_InsertTriggerQueue_ManifestLines_Consolidated(typConnection, sGUID, e_TriggerReferenceType.ManifestLine, lDeliveredID)), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typConsolidated As cls_TriggerQueue_ManifestLines_Consolidated = clsTriggerQueue_ManifestLines_Consolidated.GetTriggerQueue_ManifestLines_Consolidated(" WHERE [ConsolidationGUID] = '" & sGUID & "'", typConnection)
+        Assert.Equal(lConsignmentID, typConsolidated.ConsignmentID)
+        Assert.Equal(lManifestID, typConsolidated.ManifestID)
+        Assert.Equal("1, 2", typConsolidated.ItemsAffected.Trim())
+        Assert.Equal(lDeliveredID, typConsolidated.NewStatus)
+        Assert.Equal(0, clsTriggerQueue.GetTriggerQueueCount(typConnection, e_TriggerReferenceType.ManifestLine, lDeliveredID, 5, e_ManifestType.Delivery))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
