@@ -3810,18 +3810,18 @@ CREATE TABLE [PurchaseOrderExtraCharges] (
     [ProductGroupID] INT NOT NULL DEFAULT 0
 )
 GO
--- The purchase order statuses (NumField1 holds ePurchaseOrderStatus).
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'ENT', 'Entered', 1)
+-- The purchase order statuses (NumField1 and Value hold ePurchaseOrderStatus: callers look them up by either).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'ENT', 'Entered', 1, '1')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 6)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'CRE', 'Created', 6, '6')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 4)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'AUT', 'Authorised', 4, '4')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 2)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'REC', 'Receipted', 2, '2')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 3)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'CAN', 'Cancelled', 3, '3')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 5)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_STATUS', 'FCST', 'Forecast', 5, '5')
 GO
 
 CREATE TABLE [FML_BatchCardLine] (
@@ -3924,7 +3924,8 @@ CREATE TABLE [FMS_CashReceiptsHeader] (
     [ChangeGiven] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [AfterpayOrderNo] NVARCHAR(255) NULL,
     [WarehouseID] INT NOT NULL DEFAULT 0,
-    [BankDepositID] INT NOT NULL DEFAULT 0
+    [BankDepositID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
 CREATE TABLE [FMS_CashReceiptsLines] (
@@ -5036,8 +5037,7 @@ CREATE TABLE [MFG_JobCompleteLine] (
     [UserID] INT NOT NULL DEFAULT 0,
     [EmployeeID] INT NOT NULL DEFAULT 0,
     [EnteredDate] DATETIME NULL,
-    [JobID] INT NOT NULL DEFAULT 0,
-    [ProductID] INT NOT NULL DEFAULT 0
+    [JobID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [MFG_JobPartsUsed] (
@@ -7538,9 +7538,7 @@ CREATE TABLE [RMS_Transfers] (
     [Descendants] INT NOT NULL DEFAULT 0,
     [ParentTfrID] INT NOT NULL DEFAULT 0,
     [EmployeeID] INT NOT NULL DEFAULT 0,
-    [Details] NVARCHAR(255) NULL,
-    [CurStatusID] INT NOT NULL DEFAULT 0,
-    [PrevStatusID] INT NOT NULL DEFAULT 0
+    [Details] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [RMS_PickPutaway] (
@@ -7711,8 +7709,7 @@ CREATE TABLE [StockRegrade] (
     [ReasonID] INT NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL,
     [EnteredByID] INT NOT NULL DEFAULT 0,
-    [DateEntered] DATETIME NULL,
-    [OnlyOwnStock] INT NOT NULL DEFAULT 0
+    [DateEntered] DATETIME NULL
 )
 GO
 CREATE TABLE [StockRegradeLine] (
@@ -8201,6 +8198,366 @@ CREATE TABLE [WMS_ConsolChargeSummary] (
 )
 GO
 -- (issue 14 writes here)
+-- Product functions other areas call: a product's cost on a date (its latest ProductCost row on or
+-- before the date), a quantity in a product unit (UNIT_OF_MEASURE row; a unit with no ProdAltUOM row, as the stock unit, counts one for one) converted to stock on hand
+-- units, and a product's shelf life in days (ShelfLifeInterval of the INTERVAL row ShelfLifeIntervalID,
+-- whose NumField1 is 1 day, 2 week, 3 month, 4 year).
+CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
+                   WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
+                   ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
+END
+GO
+CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Qty DECIMAL(18,6))
+RETURNS DECIMAL(18,6)
+AS
+BEGIN
+    RETURN @Qty * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
+                          WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
+                          ORDER BY [ID]), 1)
+END
+GO
+CREATE FUNCTION dbo.GetProductShelfLifeDays (@ProductID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN ISNULL((SELECT CASE P_Interval.[NumField1]
+                              WHEN 1 THEN [Product].[ShelfLifeInterval]
+                              WHEN 2 THEN 7 * [Product].[ShelfLifeInterval]
+                              WHEN 3 THEN DATEDIFF(dd, GETDATE(), DATEADD(mm, [Product].[ShelfLifeInterval], GETDATE()))
+                              WHEN 4 THEN DATEDIFF(dd, GETDATE(), DATEADD(yy, [Product].[ShelfLifeInterval], GETDATE()))
+                              ELSE 0 END
+                   FROM [Product]
+                   LEFT JOIN [Param] AS P_Interval ON P_Interval.[ID] = [Product].[ShelfLifeIntervalID]
+                   WHERE [Product].[ID] = @ProductID), 0)
+END
+GO
+-- Receipt and batch card labels: a product's allergens, and for a made product (MakeItem) its components'
+-- allergens, as one text. Nothing in src/ keeps allergens (no table, column or parameter holds them), so
+-- every product has none and the labels print an empty Allergens field.
+CREATE FUNCTION dbo.GetProductAllergens (@ProductID INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    RETURN NULL
+END
+GO
+CREATE FUNCTION dbo.GetProductComponentAllergens (@ProductID INT)
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    RETURN NULL
+END
+GO
+-- Records storage: a record's descendants (RecordID, their ParentID and depth below the record, 1 for its
+-- children), its level (1 for a record without parent), the deepest level below it, the deepest level
+-- reached under it, and the level its deepest descendant would reach if it were placed under a new parent.
+CREATE FUNCTION dbo.RMS_GetDescendants (@RecordID INT, @Level INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH Descendants ([RecordID], [ParentID], [RecordLevel]) AS (
+        SELECT [ID], [ParentID], @Level + 1 FROM [RMS_Records] WHERE [ParentID] = @RecordID AND [ID] <> @RecordID
+        UNION ALL
+        SELECT [RMS_Records].[ID], [RMS_Records].[ParentID], Descendants.[RecordLevel] + 1
+        FROM [RMS_Records] INNER JOIN Descendants ON [RMS_Records].[ParentID] = Descendants.[RecordID]
+    )
+    SELECT [RecordID], [ParentID], [RecordLevel] FROM Descendants
+GO
+CREATE FUNCTION dbo.RMS_GetLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    DECLARE @RecordLevel INT
+    SELECT @RecordLevel = COUNT(*) + 1 FROM [RMS_Records] AS Ancestor
+    CROSS APPLY dbo.RMS_GetDescendants(Ancestor.[ID], 0) AS Descendant
+    WHERE Descendant.[RecordID] = @RecordID
+    RETURN @RecordLevel
+END
+GO
+CREATE FUNCTION dbo.RMS_GetMaxDescLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN ISNULL((SELECT MAX([RecordLevel]) FROM dbo.RMS_GetDescendants(@RecordID, 0)), 0)
+END
+GO
+CREATE FUNCTION dbo.RMS_GetMaxLevel (@RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN dbo.RMS_GetLevel(@RecordID) + dbo.RMS_GetMaxDescLevel(@RecordID)
+END
+GO
+CREATE FUNCTION dbo.RMS_CheckNewLevel (@ParentID INT, @RecordID INT)
+RETURNS INT
+AS
+BEGIN
+    RETURN dbo.RMS_GetLevel(@ParentID) + 1 + dbo.RMS_GetMaxDescLevel(@RecordID)
+END
+GO
+-- Stocktakes: the stock a stocktake counts (one row a batch bin of the warehouse that passes the stocktake's
+-- selection), with ConflictFlag 1 where another stocktake holds the stock (ConflictStocktakeID) and 2 where
+-- some of it is reserved; the products that open documents need until a date; a stock transaction applied
+-- to the bin, batch and warehouse stock it names; and each stocktake line's count set to the sum of its counts.
+CREATE FUNCTION dbo.GetStocktakeStock (@WarehouseID INT, @PrincipalID INT, @ProductID INT, @ProductGroupID INT,
+    @ReportGroupID INT, @CustomerID INT, @OnlyOwnStock INT, @BinLocationID_From INT, @BinLocationID_To INT,
+    @AreaID INT, @DoNotCountWIP INT, @AisleFrom INT, @AisleTo INT, @FinishedStock INT, @ZeroStockFlag INT,
+    @ZeroStockSinceDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT BB.[ID] AS [WHBatchBinID], BB.[SOHQty], BB.[Serial_Batch],
+           CASE WHEN BB.[InStockTake] = 1 THEN 1 WHEN BB.[ReservedQty] <> 0 THEN 2 ELSE 0 END AS [ConflictFlag],
+           CASE WHEN BB.[InStockTake] = 1 THEN ISNULL((SELECT MAX(SL.[StocktakeID]) FROM [StocktakeLine] AS SL WHERE SL.[WHBatchBinID] = BB.[ID]), 0) ELSE 0 END AS [ConflictStocktakeID],
+           BB.[ReservedQty], BB.[PrincipalID], BB.[ProductID], BB.[BinLocationID], BB.[WarehouseID], BB.[GradeID],
+           BB.[UseByDate], BB.[MfgDate], 0 AS [JobID], 0 AS [BatchCardID], 0 AS [WIPStock], 0 AS [PackageID],
+           BB.[SOHQty] AS [LooseStockQty], 0 AS [WIPQty]
+    FROM [WMS_ProdWHBatchBin] AS BB
+    INNER JOIN [Product] ON [Product].[ID] = BB.[ProductID]
+    INNER JOIN [WMS_BinLocation] AS Bin ON Bin.[ID] = BB.[BinLocationID]
+    LEFT JOIN [WMS_BinLocation] AS BinFrom ON BinFrom.[ID] = @BinLocationID_From
+    LEFT JOIN [WMS_BinLocation] AS BinTo ON BinTo.[ID] = @BinLocationID_To
+    WHERE BB.[WarehouseID] = @WarehouseID
+      AND (BB.[SOHQty] <> 0 OR (@ZeroStockFlag = 1 AND BB.[LastMovement] >= @ZeroStockSinceDate))
+      AND (@PrincipalID = 0 OR BB.[PrincipalID] = @PrincipalID)
+      AND (@ProductID = 0 OR BB.[ProductID] = @ProductID)
+      AND (@ProductGroupID = 0 OR [Product].[ProductGroupID] = @ProductGroupID)
+      AND (@ReportGroupID = 0 OR EXISTS (SELECT [ID] FROM [ProdReportGroup] WHERE [ProdReportGroup].[ProductID] = BB.[ProductID] AND [ProdReportGroup].[GroupID] = @ReportGroupID))
+      AND (@CustomerID = 0 OR [Product].[CustomerID] = @CustomerID)
+      AND (@OnlyOwnStock = 0 OR [Product].[CustomerID] = 0)
+      AND (@BinLocationID_From = 0 OR Bin.[Code] >= BinFrom.[Code])
+      AND (@BinLocationID_To = 0 OR Bin.[Code] <= BinTo.[Code])
+      AND (@AreaID = 0 OR Bin.[WHAreaID] = @AreaID)
+      AND (@AisleFrom = 0 OR Bin.[Aisle] >= @AisleFrom)
+      AND (@AisleTo = 0 OR Bin.[Aisle] <= @AisleTo)
+      AND (@FinishedStock <> 1 OR [Product].[MakeItem] = 0)
+)
+GO
+CREATE FUNCTION dbo.GetProductsNeededUntilDate (@WarehouseID INT, @UntilDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT COL.[ProductID] FROM [CustomerOrderLine] AS COL
+    INNER JOIN [CustomerOrder] AS CO ON CO.[ID] = COL.[CustomerOrderID]
+    WHERE CO.[WarehouseID] = @WarehouseID AND CO.[DespatchDate] <= @UntilDate AND COL.[QtyShipped] < COL.[QtyOrdered]
+    UNION
+    SELECT SOL.[ProductID] FROM [SalesOrderLine] AS SOL
+    INNER JOIN [SalesOrder] AS SO ON SO.[ID] = SOL.[SalesOrderID]
+    WHERE SO.[WarehouseID] = @WarehouseID AND SO.[DespatchDate] <= @UntilDate AND SOL.[QtyShipped] < SOL.[QtyOrdered]
+)
+GO
+CREATE PROCEDURE dbo.ApplyStockTransaction @TransactionID INT
+AS
+BEGIN
+    INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [GradeID], [UseByDate], [MfgDate], [BinLocationID], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], ISNULL(T.[Serial_Batch], ''), T.[GradeID], T.[UseByDate], T.[MfgDate], T.[BinLocationID], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT BB.[ID] FROM [WMS_ProdWHBatchBin] AS BB
+                      WHERE BB.[PrincipalID] = T.[PrincipalID] AND BB.[ProductID] = T.[ProductID] AND BB.[WarehouseID] = T.[WarehouseID]
+                        AND BB.[BinLocationID] = T.[BinLocationID] AND BB.[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND BB.[GradeID] = T.[GradeID]
+                        AND (BB.[UseByDate] = T.[UseByDate] OR (BB.[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+                        AND (BB.[MfgDate] = T.[MfgDate] OR (BB.[MfgDate] IS NULL AND T.[MfgDate] IS NULL)))
+    UPDATE [WMS_ProdWHBatchBin] SET [SOHQty] = [WMS_ProdWHBatchBin].[SOHQty] + T.[Qty], [LastMovement] = T.[TransactionDate]
+    FROM [WMS_ProdWHBatchBin]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWHBatchBin].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWHBatchBin].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWHBatchBin].[WarehouseID] = T.[WarehouseID] AND [WMS_ProdWHBatchBin].[BinLocationID] = T.[BinLocationID]
+        AND [WMS_ProdWHBatchBin].[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND [WMS_ProdWHBatchBin].[GradeID] = T.[GradeID]
+        AND ([WMS_ProdWHBatchBin].[UseByDate] = T.[UseByDate] OR ([WMS_ProdWHBatchBin].[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+        AND ([WMS_ProdWHBatchBin].[MfgDate] = T.[MfgDate] OR ([WMS_ProdWHBatchBin].[MfgDate] IS NULL AND T.[MfgDate] IS NULL))
+    WHERE T.[ID] = @TransactionID
+    INSERT INTO [WMS_ProdWHBatch] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [GradeID], [UseByDate], [MfgDate], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], ISNULL(T.[Serial_Batch], ''), T.[GradeID], T.[UseByDate], T.[MfgDate], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT B.[ID] FROM [WMS_ProdWHBatch] AS B
+                      WHERE B.[PrincipalID] = T.[PrincipalID] AND B.[ProductID] = T.[ProductID] AND B.[WarehouseID] = T.[WarehouseID]
+                        AND B.[Serial_Batch] = ISNULL(T.[Serial_Batch], '') AND B.[GradeID] = T.[GradeID]
+                        AND (B.[UseByDate] = T.[UseByDate] OR (B.[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+                        AND (B.[MfgDate] = T.[MfgDate] OR (B.[MfgDate] IS NULL AND T.[MfgDate] IS NULL)))
+    UPDATE [WMS_ProdWHBatch] SET [SOHQty] = [WMS_ProdWHBatch].[SOHQty] + T.[Qty]
+    FROM [WMS_ProdWHBatch]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWHBatch].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWHBatch].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWHBatch].[WarehouseID] = T.[WarehouseID] AND [WMS_ProdWHBatch].[Serial_Batch] = ISNULL(T.[Serial_Batch], '')
+        AND [WMS_ProdWHBatch].[GradeID] = T.[GradeID]
+        AND ([WMS_ProdWHBatch].[UseByDate] = T.[UseByDate] OR ([WMS_ProdWHBatch].[UseByDate] IS NULL AND T.[UseByDate] IS NULL))
+        AND ([WMS_ProdWHBatch].[MfgDate] = T.[MfgDate] OR ([WMS_ProdWHBatch].[MfgDate] IS NULL AND T.[MfgDate] IS NULL))
+    WHERE T.[ID] = @TransactionID
+    INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty])
+    SELECT T.[PrincipalID], T.[ProductID], T.[WarehouseID], 0
+    FROM [WMS_StockTransaction] AS T
+    WHERE T.[ID] = @TransactionID
+      AND NOT EXISTS (SELECT PW.[ID] FROM [WMS_ProdWH] AS PW WHERE PW.[PrincipalID] = T.[PrincipalID] AND PW.[ProductID] = T.[ProductID] AND PW.[WarehouseID] = T.[WarehouseID])
+    UPDATE [WMS_ProdWH] SET [SOHQty] = [WMS_ProdWH].[SOHQty] + T.[Qty]
+    FROM [WMS_ProdWH]
+    INNER JOIN [WMS_StockTransaction] AS T ON [WMS_ProdWH].[PrincipalID] = T.[PrincipalID] AND [WMS_ProdWH].[ProductID] = T.[ProductID]
+        AND [WMS_ProdWH].[WarehouseID] = T.[WarehouseID]
+    WHERE T.[ID] = @TransactionID
+    UPDATE [WMS_StockTransaction] SET [IsProcessed] = 1 WHERE [ID] = @TransactionID
+END
+GO
+CREATE PROCEDURE dbo.SummariseCountLines @StocktakeID INT
+AS
+BEGIN
+    UPDATE [StocktakeLine] SET [CountQty] = (SELECT SUM(C.[CountQty]) FROM [StocktakeLineCount] AS C WHERE C.[StocktakeLineID] = [StocktakeLine].[ID])
+    WHERE [StocktakeLine].[StocktakeID] = @StocktakeID
+      AND EXISTS (SELECT C.[ID] FROM [StocktakeLineCount] AS C WHERE C.[StocktakeLineID] = [StocktakeLine].[ID])
+END
+GO
+-- Picking: the batch bins of a product in a warehouse (a principal's, or any with -1) that hold stock, best
+-- first by PickRating (earliest use-by, then earliest receipt), with the bin's access rating (NumField1 of
+-- its access rating row), BarredFlag for inactive bins or stock held by a stocktake, the product's shelf
+-- life in days and the per cent of it left on the pick date.
+CREATE FUNCTION dbo.GetPickBins (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @SOHQty DECIMAL(18,6),
+    @PackageID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT BB.[ID], BB.[PrincipalID], BB.[ProductID], BB.[WarehouseID], BB.[BinLocationID], BB.[Serial_Batch], BB.[GradeID],
+           BB.[UseByDate], BB.[MfgDate], BB.[LastReceiptDate], BB.[SOHQty], BB.[ReservedQty],
+           ISNULL((SELECT MIN(B.[ID]) FROM [WMS_ProdWHBatch] AS B
+                   WHERE B.[PrincipalID] = BB.[PrincipalID] AND B.[ProductID] = BB.[ProductID] AND B.[WarehouseID] = BB.[WarehouseID]
+                     AND B.[Serial_Batch] = BB.[Serial_Batch] AND B.[GradeID] = BB.[GradeID]), 0) AS [ProdWHBatchID],
+           0 AS [PackageID],
+           CASE WHEN Bin.[Active] = 0 OR BB.[InStockTake] = 1 THEN 1 ELSE 0 END AS [BarredFlag],
+           0 - DATEDIFF(dd, @PickDate, ISNULL(BB.[UseByDate], ISNULL(BB.[LastReceiptDate], @PickDate))) AS [PickRating],
+           ISNULL(P_Access.[NumField1], 0) AS [AccessRating],
+           dbo.GetProductShelfLifeDays(BB.[ProductID]) AS [ProductShelfLifeInDays],
+           CASE WHEN BB.[UseByDate] IS NULL OR dbo.GetProductShelfLifeDays(BB.[ProductID]) = 0 THEN 0
+                ELSE CAST(ROUND(DATEDIFF(dd, @PickDate, BB.[UseByDate]) * 100.0 / dbo.GetProductShelfLifeDays(BB.[ProductID]), 0) AS INT) END AS [ShelfLifeRemainingPerc]
+    FROM [WMS_ProdWHBatchBin] AS BB
+    INNER JOIN [WMS_BinLocation] AS Bin ON Bin.[ID] = BB.[BinLocationID]
+    LEFT JOIN [Param] AS P_Access ON P_Access.[ID] = Bin.[AccessRatingID]
+    WHERE BB.[ProductID] = @ProductID AND BB.[WarehouseID] = @WarehouseID
+      AND (@PrincipalID = -1 OR BB.[PrincipalID] = @PrincipalID)
+      AND BB.[SOHQty] > 0
+)
+GO
+-- Storage charging: each day from the start to the end date, the stock of each product in each bin of a
+-- warehouse (a principal's, or all with 0) at the end of that day (its batch bins' stock less the stock
+-- transactions dated after it), where there was any; the receipt-date form charges a day only once the
+-- receipt it came from is older than the principal's free storage days. And the receipt dates that stock
+-- coming back (a reversed despatch) is put against: the batch's latest receipt, else today.
+CREATE FUNCTION dbo.GetStorageChargeDetail (@WarehouseID INT, @PrincipalID INT, @StartDate DATETIME, @EndDate DATETIME)
+RETURNS TABLE
+AS
+RETURN
+    WITH ChargeDays ([ChargeDate]) AS (
+        SELECT @StartDate
+        UNION ALL
+        SELECT DATEADD(dd, 1, [ChargeDate]) FROM ChargeDays WHERE DATEADD(dd, 1, [ChargeDate]) <= @EndDate
+    )
+    SELECT Stock.[PrincipalID], Stock.[ChargeDate], Stock.[ProductID], Stock.[BinLocationID], Stock.[MaxQty], 1 AS [ChargeFlag]
+    FROM (
+        SELECT BB.[PrincipalID], ChargeDays.[ChargeDate], BB.[ProductID], BB.[BinLocationID],
+               SUM(BB.[SOHQty]) - ISNULL((SELECT SUM(T.[Qty]) FROM [WMS_StockTransaction] AS T
+                                          WHERE T.[PrincipalID] = BB.[PrincipalID] AND T.[ProductID] = BB.[ProductID]
+                                            AND T.[WarehouseID] = @WarehouseID AND T.[BinLocationID] = BB.[BinLocationID]
+                                            AND T.[DocumentDate] >= DATEADD(dd, 1, ChargeDays.[ChargeDate])), 0) AS [MaxQty]
+        FROM ChargeDays
+        CROSS JOIN [WMS_ProdWHBatchBin] AS BB
+        WHERE BB.[WarehouseID] = @WarehouseID AND (@PrincipalID = 0 OR BB.[PrincipalID] = @PrincipalID)
+        GROUP BY BB.[PrincipalID], ChargeDays.[ChargeDate], BB.[ProductID], BB.[BinLocationID]
+    ) AS Stock
+    WHERE Stock.[MaxQty] > 0
+GO
+CREATE FUNCTION dbo.GetStorageChargeDetail_ReceiptDate (@WarehouseID INT, @PrincipalID INT, @StartDate DATETIME, @EndDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[ProductID], Detail.[BinLocationID], Detail.[MaxQty],
+           CASE WHEN EXISTS (SELECT R.[ID] FROM [WMS_ProdWHBatchBinReceipt] AS R
+                             INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                             WHERE BB.[PrincipalID] = Detail.[PrincipalID] AND BB.[ProductID] = Detail.[ProductID]
+                               AND BB.[WarehouseID] = @WarehouseID AND BB.[BinLocationID] = Detail.[BinLocationID]
+                               AND R.[SOHQty] > 0
+                               AND DATEADD(dd, ISNULL([WMS_Principal].[FreeStorageDays], 0), R.[ReceiptDate]) <= Detail.[ChargeDate])
+                  OR NOT EXISTS (SELECT R.[ID] FROM [WMS_ProdWHBatchBinReceipt] AS R
+                                 INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                                 WHERE BB.[PrincipalID] = Detail.[PrincipalID] AND BB.[ProductID] = Detail.[ProductID]
+                                   AND BB.[WarehouseID] = @WarehouseID AND BB.[BinLocationID] = Detail.[BinLocationID])
+                THEN 1 ELSE 0 END AS [ChargeFlag]
+    FROM dbo.GetStorageChargeDetail(@WarehouseID, @PrincipalID, @StartDate, @EndDate) AS Detail
+    LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Detail.[PrincipalID]
+)
+GO
+CREATE FUNCTION dbo.GetStockReceiptDates (@Qty DECIMAL(18,6), @ProductID INT, @WarehouseID INT, @SerialBatch NVARCHAR(50), @UseByDate DATETIME, @MfgDate DATETIME)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT ISNULL((SELECT MAX(R.[ReceiptDate]) FROM [WMS_ProdWHBatchBinReceipt] AS R
+                   INNER JOIN [WMS_ProdWHBatchBin] AS BB ON BB.[ID] = R.[ProdWHBatchBinID]
+                   WHERE BB.[ProductID] = @ProductID AND BB.[WarehouseID] = @WarehouseID AND BB.[Serial_Batch] = ISNULL(@SerialBatch, '')
+                     AND (BB.[UseByDate] = @UseByDate OR (BB.[UseByDate] IS NULL AND @UseByDate IS NULL))
+                     AND (BB.[MfgDate] = @MfgDate OR (BB.[MfgDate] IS NULL AND @MfgDate IS NULL))), GETDATE()) AS [ReceiptDate],
+           @Qty AS [Quantity]
+)
+GO
+-- Cycle counts: the products of a warehouse (a principal's, or all with 0) holding stock and not in an
+-- active count, with their cycle count category (the product's, else the product warehouse's); and a
+-- product warehouse's category set from its despatches over the setup's months of analysis: the
+-- principal's active category with the most MinDespatches it reaches, else the setup's default.
+CREATE FUNCTION dbo.GetCycleCountProducts (@WarehouseID INT, @CountDate DATETIME, @PrincipalID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT PW.[ProductID], PW.[PrincipalID],
+           CASE WHEN [Product].[CycleCountCategoryID] > 0 THEN [Product].[CycleCountCategoryID] ELSE PW.[CycleCountCategoryID] END AS [CycleCountCategoryID]
+    FROM [WMS_ProdWH] AS PW
+    INNER JOIN [Product] ON [Product].[ID] = PW.[ProductID]
+    WHERE PW.[WarehouseID] = @WarehouseID AND (@PrincipalID = 0 OR PW.[PrincipalID] = @PrincipalID) AND PW.[SOHQty] > 0
+      AND NOT EXISTS (SELECT L.[ID] FROM [WMS_CycleCountLine] AS L
+                      INNER JOIN [WMS_CycleCountHeader] AS H ON H.[ID] = L.[CycleCountID]
+                      WHERE H.[WarehouseID] = @WarehouseID AND H.[Active] = 1 AND H.[CountDate] <= @CountDate
+                        AND L.[ProductID] = PW.[ProductID] AND L.[PrincipalID] = PW.[PrincipalID])
+)
+GO
+CREATE PROCEDURE dbo.UpdateProdWHCycleCountCategoryCustOrd @ProdWHID INT
+AS
+BEGIN
+    UPDATE [WMS_ProdWH] SET [CycleCountCategoryID] = ISNULL((
+        SELECT TOP 1 C.[ID] FROM [WMS_CycleCountCategory] AS C
+        WHERE C.[PrincipalID] = [WMS_ProdWH].[PrincipalID] AND C.[Active] = 1
+          AND C.[MinDespatches] <= (SELECT COUNT(*) FROM [CustomerOrderLine] AS COL
+                                    INNER JOIN [CustomerOrder] AS CO ON CO.[ID] = COL.[CustomerOrderID]
+                                    WHERE COL.[ProductID] = [WMS_ProdWH].[ProductID] AND CO.[WarehouseID] = [WMS_ProdWH].[WarehouseID]
+                                      AND COL.[QtyShipped] > 0
+                                      AND CO.[DespatchDate] >= DATEADD(mm, 0 - ISNULL((SELECT TOP 1 [NumMonthsAnalysis] FROM [WMS_CycleCountSetup] ORDER BY [ID]), 12), GETDATE()))
+        ORDER BY C.[MinDespatches] DESC), ISNULL((SELECT TOP 1 [DefaultCategoryID] FROM [WMS_CycleCountSetup] ORDER BY [ID]), 0))
+    WHERE [ID] = @ProdWHID
+END
+GO
+-- The records storage statuses: a record's current status (NumField1 and Code hold eRMS_RecordCurStatus) and
+-- its active status (eRMS_RecordActStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '1', 'Receipted', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '2', 'Put away', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '3', 'In storage', 3)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '4', 'Picking', 4)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '5', 'Picked', 5)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '6', 'Signed out', 6)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '7', 'Transfer', 7)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_CURRENTSTATUS', '8', 'Movement', 8)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_ACTIVESTATUS', '1', 'Open', 1)
+GO
+-- A reservation's status (NumField1 holds eRMS_ReservationStatus).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '1', 'Active', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '2', 'Signed out', 2)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RMS_RESSTATUS', '3', 'Cancelled', 3)
+GO
 -- The stock order statuses (NumField1 and Value hold StockOrderStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'ENT', 'Entered', 1, '1')
 GO
@@ -8269,6 +8626,370 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
  LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderPrePlanning].[BinLocationID]
  LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
  WHERE [StockOrderLine].[StockOrderID] = %StockOrderID%', '[StockOrderPrePlanning].[ID]', 'Stock order pre-planned bins')
+GO
+-- The alternate batch print (STOCK_DIRECT_RECEIPT default SO_USE_ALTBATCH): an order's batch details summed
+-- per line, batch, dates, grade and bin, so a batch received on several packages prints once a bin.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdStockOrderBatches_Print',
+'SELECT MIN([StockOrderBatchDetail].[ID]) AS [ID], [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch],
+ [StockOrderBatchDetail].[UseByDate], [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID],
+ SUM([StockOrderBatchDetail].[QtyOrdered]) AS [QtyOrdered], SUM([StockOrderBatchDetail].[QtyReceived]) AS [QtyReceived],
+ ISNULL([GradeParam].[Code], '''') AS [GradeCode], ISNULL([WMS_BinLocation].[Code], '''') AS [BinLocationCode]
+ FROM [StockOrderBatchDetail]
+ LEFT JOIN [Param] AS [GradeParam] ON [GradeParam].[ID] = [StockOrderBatchDetail].[GradeID]
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderBatchDetail].[BinLocationID]
+ WHERE [StockOrderBatchDetail].[StockOrderID] = %StockOrderID%
+ GROUP BY [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch], [StockOrderBatchDetail].[UseByDate],
+ [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID], [GradeParam].[Code], [WMS_BinLocation].[Code]', 'MIN([StockOrderBatchDetail].[ID])', 'Stock order batch details to print')
+GO
+-- Stock forecast: a product's stock in a warehouse as its open documents will move it, one row a document
+-- line in date order (LineType 1 the stock now, 2 the documents, 3 the closing stock at the horizon).
+-- DocumentType 7 is the stock now (stock on hand, less stock in the reporting grades when a list is given),
+-- 1 a sales order line not yet despatched (9 when its status is the sales forecast one, NumField1 9), 2 a
+-- purchase order line not yet received (10 when its status is the forecast one, NumField1 5), 4 a
+-- manufacturing job's quantity still to complete and 3 its components still to pick, 6 a batch card's
+-- quantity still to complete and 5 its components still to use (12 and 11 for forecast batch cards, status
+-- NumField1 4 or 7), 8 the closing stock. Sales and purchases count up to @UpToDate, jobs and batch cards
+-- up to @UpToDateMFG; forecast documents only with @IncludeForecast 1. StockIn is positive, StockOut
+-- negative; NetStockAmt runs over the rows in the caller's order, NetTotalQty adds the work in progress,
+-- WorstCaseStock (with @ShowWorstCase 1) counts nothing coming in after the stock now. A product with no
+-- document in the horizon gives rows only with @ShowNonZero 1 and stock not zero; with @BelowMinOnly 1,
+-- only a product whose running stock falls below its minimum gives rows. Jobs carry their run reference
+-- with @ByRunReference 1.
+CREATE FUNCTION dbo.GetProductForecast (@ProductID INT, @WarehouseID INT, @UpToDate DATETIME, @UpToDateMFG DATETIME, @LanguageID INT,
+    @BelowMinOnly INT, @ShowWorstCase INT, @IncludeForecast INT, @ShowNonZero INT, @ReportingGrades NVARCHAR(4000), @ByRunReference INT)
+RETURNS TABLE
+AS
+RETURN
+    WITH Documents ([ID], [DocumentID], [DocumentType], [LineType], [OrderNo], [OrderDate], [ETADate], [CustomerID], [CustomerCode], [CustomerDesc],
+                    [Reference], [StatusID], [StockIn], [StockOut], [IsPurchOrder], [RunReference], [WorkCentreDesc], [TopScheduledStartDate], [TopScheduledFinishDate]) AS (
+        SELECT SOL.[ID], SO.[ID], CASE WHEN P_Status.[NumField1] = 9 THEN 9 ELSE 1 END, 2, SO.[OrderNo], SO.[OrderDate], SO.[DeliveryDate],
+               SO.[CustomerID], Debtor.[DebtorNo], Debtor.[DebtorName], SO.[Reference], SO.[OperationalStatusID],
+               0, 0 - (SOL.[SOHQtyOrdered] - SOL.[SOHQtyShipped]), 0, '', '', NULL, NULL
+        FROM [SalesOrderLine] AS SOL
+        INNER JOIN [SalesOrder] AS SO ON SO.[ID] = SOL.[SalesOrderID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = SO.[OperationalStatusID]
+        LEFT JOIN [Debtor] ON Debtor.[ID] = SO.[CustomerID]
+        WHERE SOL.[ProductID] = @ProductID AND SOL.[WarehouseID] = @WarehouseID AND SO.[DespatchDate] IS NULL
+          AND ISNULL(P_Status.[NumField1], 0) <> 8 AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 9)
+          AND SOL.[SOHQtyOrdered] > SOL.[SOHQtyShipped] AND SO.[DeliveryDate] <= @UpToDate
+        UNION ALL
+        SELECT POL.[ID], PO.[ID], CASE WHEN P_Status.[NumField1] = 5 THEN 10 ELSE 2 END, 2, PO.[OrderNo], PO.[OrderDate], ISNULL(POL.[ETADate], POL.[OriginalDate]),
+               PO.[SupplierID], Creditor.[Code], Creditor.[Name], PO.[Reference], PO.[StatusID],
+               POL.[SOHQtyOrdered] - POL.[SOHQtyReceived], 0, 1, '', '', NULL, NULL
+        FROM [PurchaseOrderLine] AS POL
+        INNER JOIN [PurchaseOrder] AS PO ON PO.[ID] = POL.[PurchaseOrderID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = PO.[StatusID]
+        LEFT JOIN [Creditor] ON Creditor.[ID] = PO.[SupplierID]
+        WHERE POL.[ProductID] = @ProductID AND PO.[WarehouseID] = @WarehouseID
+          AND (P_Status.[NumField1] IN (1, 4, 6) OR (@IncludeForecast = 1 AND P_Status.[NumField1] = 5))
+          AND POL.[SOHQtyOrdered] > POL.[SOHQtyReceived] AND ISNULL(POL.[ETADate], POL.[OriginalDate]) <= @UpToDate
+        UNION ALL
+        SELECT Job.[ID], Job.[ID], 4, 2, Job.[JobNumber], Job.[JobDate], ISNULL(Job.[ScheduledFinishDate], Job.[DateRequired]),
+               0, '', '', Job.[Notes], Job.[StatusID], Job.[Quantity] - Job.[CompletedQuantity], 0, 0,
+               CASE WHEN @ByRunReference = 1 THEN ISNULL(Job.[RunReference], '') ELSE '' END, ISNULL(WorkCentre.[Description], ''),
+               TopJob.[ScheduledStartDate], TopJob.[ScheduledFinishDate]
+        FROM [MFG_Job] AS Job
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Job.[StatusID]
+        LEFT JOIN [MFG_WorkCentre] AS WorkCentre ON WorkCentre.[ID] = Job.[WorkCentreID]
+        LEFT JOIN [MFG_Job] AS TopJob ON TopJob.[ID] = Job.[TopMostJobID]
+        WHERE Job.[ProductID] = @ProductID AND ISNULL(NULLIF(Job.[FGWarehouseID], 0), Job.[WarehouseID]) = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 6) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 7)
+          AND Job.[Quantity] > Job.[CompletedQuantity] AND ISNULL(Job.[ScheduledFinishDate], Job.[DateRequired]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Part.[ID], Job.[ID], 3, 2, Job.[JobNumber], Job.[JobDate], ISNULL(Job.[ScheduledStartDate], Job.[DateRequired]),
+               0, '', '', Job.[Notes], Job.[StatusID], 0,
+               0 - (Part.[SOHQuantity] - ISNULL((SELECT SUM(Used.[PickedQty]) FROM [MFG_JobPartsUsed] AS Used WHERE Used.[JobID] = Job.[ID] AND Used.[ProductID] = Part.[ProductID]), 0)), 0,
+               CASE WHEN @ByRunReference = 1 THEN ISNULL(Job.[RunReference], '') ELSE '' END, ISNULL(WorkCentre.[Description], ''),
+               TopJob.[ScheduledStartDate], TopJob.[ScheduledFinishDate]
+        FROM [MFG_JobProcess] AS Part
+        INNER JOIN [MFG_Job] AS Job ON Job.[ID] = Part.[JobID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Job.[StatusID]
+        LEFT JOIN [MFG_WorkCentre] AS WorkCentre ON WorkCentre.[ID] = Job.[WorkCentreID]
+        LEFT JOIN [MFG_Job] AS TopJob ON TopJob.[ID] = Job.[TopMostJobID]
+        WHERE Part.[ProductID] = @ProductID AND Part.[TopLevel] = 0 AND Job.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 6) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) <> 7)
+          AND Part.[SOHQuantity] > ISNULL((SELECT SUM(Used.[PickedQty]) FROM [MFG_JobPartsUsed] AS Used WHERE Used.[JobID] = Job.[ID] AND Used.[ProductID] = Part.[ProductID]), 0)
+          AND ISNULL(Job.[ScheduledStartDate], Job.[DateRequired]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Card.[ID], Card.[ID], CASE WHEN P_Status.[NumField1] IN (4, 7) THEN 12 ELSE 6 END, 2, Card.[BatchNumber], Card.[EnteredDate], ISNULL(Card.[ScheduledEndDate], Card.[ScheduledDate]),
+               0, '', '', '', Card.[StatusID], dbo.ConvertToProductUOM(Card.[ProductID], Card.[UOMID], Card.[Quantity] - ISNULL(Card.[QtyCompleted], 0)), 0, 0, '', '', NULL, NULL
+        FROM [FML_BatchCard] AS Card
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Card.[StatusID]
+        WHERE Card.[ProductID] = @ProductID AND Card.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 2, 5) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) NOT IN (4, 7))
+          AND Card.[Quantity] > ISNULL(Card.[QtyCompleted], 0) AND ISNULL(Card.[ScheduledEndDate], Card.[ScheduledDate]) <= @UpToDateMFG
+        UNION ALL
+        SELECT Line.[ID], Card.[ID], CASE WHEN P_Status.[NumField1] IN (4, 7) THEN 11 ELSE 5 END, 2, Card.[BatchNumber], Card.[EnteredDate], Card.[ScheduledDate],
+               0, '', '', '', Card.[StatusID], 0, 0 - (ISNULL(Line.[SOHStdQuantity], 0) - Line.[SOHStdQtyCompleted]), 0, '', '', NULL, NULL
+        FROM [FML_BatchCardLine] AS Line
+        INNER JOIN [FML_BatchCard] AS Card ON Card.[ID] = Line.[BatchCardID]
+        LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Card.[StatusID]
+        WHERE Line.[ProductID] = @ProductID AND Card.[WarehouseID] = @WarehouseID
+          AND ISNULL(P_Status.[NumField1], 0) NOT IN (-1, 2, 5) AND (@IncludeForecast = 1 OR ISNULL(P_Status.[NumField1], 0) NOT IN (4, 7))
+          AND ISNULL(Line.[SOHStdQuantity], 0) > Line.[SOHStdQtyCompleted] AND Card.[ScheduledDate] <= @UpToDateMFG
+    ),
+    Stock ([ProductID], [SOHQty], [WIPQty], [MinStockLevel], [MaxStockLevel], [MinOrderQty], [OrderMultiple], [LeadTime]) AS (
+        SELECT PW.[ProductID],
+               PW.[SOHQty] - CASE WHEN ISNULL(@ReportingGrades, '') = '' THEN 0
+                                  ELSE ISNULL((SELECT SUM(BB.[SOHQty]) FROM [WMS_ProdWHBatchBin] AS BB
+                                               WHERE BB.[ProductID] = PW.[ProductID] AND BB.[WarehouseID] = PW.[WarehouseID]
+                                                 AND ',' + @ReportingGrades + ',' LIKE '%,' + CAST(BB.[GradeID] AS NVARCHAR(20)) + ',%'), 0) END,
+               PW.[WIPQty], PW.[MinStockLevel], PW.[MaxStockLevel], PW.[MinOrderQty], PW.[OrderMultiple], PW.[LeadTime]
+        FROM [WMS_ProdWH] AS PW
+        WHERE PW.[ProductID] = @ProductID AND PW.[WarehouseID] = @WarehouseID
+          AND (EXISTS (SELECT [ID] FROM Documents) OR (@ShowNonZero = 1 AND PW.[SOHQty] <> 0))
+    ),
+    Lines AS (
+        SELECT 0 AS [ID], 0 AS [DocumentID], 7 AS [DocumentType], 1 AS [LineType], '' AS [OrderNo], NULL AS [OrderDate], NULL AS [ETADate],
+               0 AS [CustomerID], '' AS [CustomerCode], '' AS [CustomerDesc], '' AS [Reference], 0 AS [StatusID],
+               Stock.[SOHQty] AS [StockIn], 0 AS [StockOut], 0 AS [IsPurchOrder], '' AS [RunReference], '' AS [WorkCentreDesc],
+               NULL AS [TopScheduledStartDate], NULL AS [TopScheduledFinishDate]
+        FROM Stock
+        UNION ALL
+        SELECT Documents.* FROM Documents CROSS JOIN Stock
+        UNION ALL
+        SELECT 0, 0, 8, 3, '', NULL, @UpToDate, 0, '', '', '', 0, 0, 0, 0, '', '', NULL, NULL FROM Stock
+    ),
+    Running AS (
+        SELECT Lines.*, Stock.[ProductID], Stock.[WIPQty] AS [NetWIPQty], Stock.[MinStockLevel], Stock.[MaxStockLevel], Stock.[MinOrderQty],
+               Stock.[OrderMultiple], Stock.[LeadTime],
+               SUM(Lines.[StockIn] + Lines.[StockOut]) OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
+                   Lines.[OrderDate], Lines.[OrderNo], Lines.[ID] ROWS UNBOUNDED PRECEDING) AS [NetStockAmt],
+               SUM(CASE WHEN @ShowWorstCase = 1 AND Lines.[LineType] = 2 THEN Lines.[StockOut] ELSE Lines.[StockIn] + Lines.[StockOut] END)
+                   OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
+                   Lines.[OrderDate], Lines.[OrderNo], Lines.[ID] ROWS UNBOUNDED PRECEDING) AS [WorstCaseStock]
+        FROM Lines CROSS JOIN Stock
+    )
+    SELECT Running.[ID], Running.[DocumentID], Running.[DocumentType], Running.[LineType], Running.[OrderNo], Running.[OrderDate], Running.[ETADate],
+           Running.[CustomerID], Running.[CustomerCode], Running.[CustomerDesc], Running.[Reference],
+           ISNULL(Param_ML.[Description], ISNULL(P_Status.[Description], '')) AS [StatusDesc],
+           Running.[StockIn], Running.[StockOut], 0 AS [WIPQty], Running.[NetWIPQty], Running.[NetStockAmt],
+           Running.[NetStockAmt] + Running.[NetWIPQty] AS [NetTotalQty], Running.[WorstCaseStock], Running.[ProductID],
+           Running.[MinStockLevel], Running.[MaxStockLevel], Running.[MinOrderQty], Running.[OrderMultiple], Running.[LeadTime],
+           Running.[IsPurchOrder], Running.[RunReference], '' AS [ChassisNumber], Running.[WorkCentreDesc],
+           Running.[TopScheduledStartDate], Running.[TopScheduledFinishDate]
+    FROM Running
+    LEFT JOIN [Param] AS P_Status ON P_Status.[ID] = Running.[StatusID]
+    LEFT JOIN [Param_ML] ON Param_ML.[ParamID] = P_Status.[ID] AND Param_ML.[LanguageID] = @LanguageID
+    WHERE @BelowMinOnly = 0 OR EXISTS (SELECT [ID] FROM Running AS Low WHERE Low.[NetStockAmt] < Low.[MinStockLevel])
+GO
+-- Toll manufacturing: the break-up of a finished product's formula for a quantity made for the customer who
+-- owns the product, one row a component line: its quantity for the runs (a mix line scaled from the
+-- formula's base quantity, the quantity converted into the formula's unit; a packaging or pre-pack line
+-- per finished product), whether the customer supplies it (the component is the customer's own product),
+-- its cost on the date, and the line's cost to the maker (0 for what the customer supplies).
+CREATE FUNCTION dbo.GetTollBreakup (@FinishedProductID INT, @EffectiveDate DATETIME, @FormulaID INT, @ProductQty DECIMAL(18,6),
+    @CustomerID INT, @FormulaQty DECIMAL(18,6), @NoOfRuns INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT Breakup.*, CASE WHEN Breakup.[CustomerSupplied] = 1 THEN 0 ELSE Breakup.[Quantity] * Breakup.[UnitCost] END AS [LineCost]
+    FROM (
+        SELECT Line.[ID] AS [FormulaLineID], Line.[ProductID], [Product].[Code] AS [ProductCode], [Product].[LongDescription] AS [ProductDesc],
+               Line.[MixName], Line.[IsPackaging], Line.[UOMID],
+               @NoOfRuns * CASE WHEN Line.[IsPackaging] = 1 OR Line.[IsPrePack] = 1 THEN Line.[Quantity] * @ProductQty
+                                ELSE Line.[Quantity] * ISNULL(@FormulaQty / NULLIF(dbo.ConvertToProductUOM(@FinishedProductID, Formula.[UOMID], 1), 0) / NULLIF(Formula.[BaseQty], 0), 0) END AS [Quantity],
+               CASE WHEN @CustomerID > 0 AND [Product].[CustomerID] = @CustomerID THEN 1 ELSE 0 END AS [CustomerSupplied],
+               dbo.GetProductCost(Line.[ProductID], @EffectiveDate) AS [UnitCost]
+        FROM [FML_FormulaLine] AS Line
+        INNER JOIN [FML_Formula] AS Formula ON Formula.[ID] = Line.[FormulaID]
+        INNER JOIN [Product] ON [Product].[ID] = Line.[ProductID]
+        WHERE Line.[FormulaID] = @FormulaID AND Line.[MixHeading] = 0
+          AND (Line.[ParentProductID] = 0 OR Line.[ParentProductID] = @FinishedProductID)
+    ) AS Breakup
+)
+GO
+-- Storage charges priced: each day (or week from the start date, its largest quantity) the stock of each product in
+-- each bin (dbo.GetStorageChargeDetail, or its _ReceiptDate form for the principal's free days), charged per unit at
+-- the storage pricing code's rate (ST) on that day: the newest price of the code in force that day whose Debtor
+-- key line (a PRICING_TABLE row with NumField1 31) holds the principal's debtor, else one with no debtor, at the
+-- quantity break holding the quantity, else its fixed value. The pallet forms charge each pallet (package held for
+-- storage, entered and not yet despatched, in a bin holding the principal's stock) that day at the pallet code's rate
+-- (STP), and the stock of bins holding no pallet at the ST rate.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_General',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[BinLocationID], Detail.[ProductID], 0 AS [PackageID], 0 AS [PackageTypeID], Detail.[MaxQty] AS [Qty], Detail.[ChargeFlag], %PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY Charge.[PrincipalID], Charge.[ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by day')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_General_Weekly',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Detail.[BinLocationID], Detail.[ProductID],
+ 0 AS [PackageID], 0 AS [PackageTypeID], MAX(Detail.[MaxQty]) AS [Qty], MAX(Detail.[ChargeFlag]) AS [ChargeFlag], %PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ GROUP BY Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Detail.[BinLocationID], Detail.[ProductID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY Charge.[PrincipalID], Charge.[ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by week')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_Pallets',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT DISTINCT Pallet.[PrincipalID], Detail.[ChargeDate], Pallet.[BinLocationID], Pallet.[ProductID], Pallet.[ID] AS [PackageID], Pallet.[PackageTypeID],
+ 1 AS [Qty], 1 AS [ChargeFlag], %STP_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ INNER JOIN [WMS_Package] AS Pallet ON Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate]))) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ UNION ALL
+SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], Detail.[ChargeDate], Detail.[BinLocationID], Detail.[ProductID], 0 AS [PackageID], 0 AS [PackageTypeID], Detail.[MaxQty] AS [Qty], Detail.[ChargeFlag], %ST_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ WHERE NOT EXISTS (SELECT Pallet.[ID] FROM [WMS_Package] AS Pallet WHERE Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate])))) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and day')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdGenerateStorageChargeDetail_Pallets_Weekly',
+'SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Pallet.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Pallet.[BinLocationID], Pallet.[ProductID],
+ Pallet.[ID] AS [PackageID], Pallet.[PackageTypeID], 1 AS [Qty], 1 AS [ChargeFlag], %STP_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ INNER JOIN [WMS_Package] AS Pallet ON Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate]))
+ GROUP BY Pallet.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Pallet.[BinLocationID], Pallet.[ProductID], Pallet.[ID], Pallet.[PackageTypeID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ UNION ALL
+SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID], Charge.[ChargeDate] AS [ChargeDate], Charge.[BinLocationID], ISNULL([WMS_BinLocation].[BinTypeID], 0) AS [BinTypeID],
+ Charge.[ProductID], ISNULL([Product].[ProductGroupID], 0) AS [ProductGroupID], Charge.[PackageID], Charge.[PackageTypeID], 0 AS [ChargeTypeID],
+ CAST(Charge.[Qty] AS DECIMAL(18,6)) AS [Qty], CAST(CASE WHEN Charge.[ChargeFlag] = 1 THEN Charge.[Qty] ELSE 0 END AS DECIMAL(18,6)) AS [ChargeQty],
+ CAST(ISNULL((SELECT TOP 1 ISNULL(QB.[ValuePerUnit], ISNULL(ED.[FixedValue], 0))
+  FROM [PricingHeader] AS PH INNER JOIN [PricingEffectiveDate] AS ED ON ED.[PricingHeaderID] = PH.[ID]
+  LEFT JOIN [PricingQuantityBreak] AS QB ON QB.[PricingEffectiveDateID] = ED.[ID] AND Charge.[Qty] >= QB.[QtyFrom] AND Charge.[Qty] <= QB.[QtyTo]
+  WHERE PH.[PricingCodeID] = Charge.[PricingCodeID] AND ED.[EffectiveDate] <= Charge.[ChargeDate] AND (ED.[UseEndDate] = 0 OR ED.[EndDate] >= Charge.[ChargeDate])
+  AND (EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   OR NOT EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] <> 0) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] <> 0))))
+  ORDER BY CASE WHEN EXISTS (SELECT [ID] FROM [Param] AS PT WHERE PT.[NumField1] = 31 AND ((PT.[ID] = PH.[PricingTableTypeID_1] AND PH.[PricingTableID_1] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_2] AND PH.[PricingTableID_2] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_3] AND PH.[PricingTableID_3] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_4] AND PH.[PricingTableID_4] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_5] AND PH.[PricingTableID_5] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_6] AND PH.[PricingTableID_6] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_7] AND PH.[PricingTableID_7] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_8] AND PH.[PricingTableID_8] = %DebtorID%) OR (PT.[ID] = PH.[PricingTableTypeID_9] AND PH.[PricingTableID_9] = %DebtorID%)))
+   THEN 0 ELSE 1 END, ED.[EffectiveDate] DESC, ED.[ID] DESC), 0) AS DECIMAL(18,6)) AS [ChargeRate],
+ Charge.[ChargeFlag], 0 AS [ChargeByStorageUOMID],
+ ISNULL([Debtor_ML].[DebtorNo], [Debtor].[DebtorNo]) AS [DebtorNo], ISNULL([Debtor_ML].[DebtorName], [Debtor].[DebtorName]) AS [DebtorName],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc],
+ ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinLocationCode], ISNULL([P_UOM_ML].[Code], [P_UOM].[Code]) AS [UOMCode]
+ FROM (SELECT Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%) AS [ChargeDate], Detail.[BinLocationID], Detail.[ProductID],
+ 0 AS [PackageID], 0 AS [PackageTypeID], MAX(Detail.[MaxQty]) AS [Qty], MAX(Detail.[ChargeFlag]) AS [ChargeFlag], %ST_PricingCodeID% AS [PricingCodeID]
+ FROM dbo.GetStorageChargeDetail%ReceiptDate%(%WarehouseID%, %PrincipalID%, %StartDate%, %EndDate%) AS Detail
+ WHERE NOT EXISTS (SELECT Pallet.[ID] FROM [WMS_Package] AS Pallet WHERE Pallet.[BinLocationID] = Detail.[BinLocationID] AND Pallet.[WarehouseID] = %WarehouseID% AND Pallet.[NotForStorageFlag] = 0
+  AND Pallet.[DateEntered] < DATEADD(dd, 1, Detail.[ChargeDate]) AND (Pallet.[DateDespatched] IS NULL OR Pallet.[DateDespatched] >= DATEADD(dd, 1, Detail.[ChargeDate])))
+ GROUP BY Detail.[PrincipalID], DATEADD(dd, 7 * (DATEDIFF(dd, %StartDate%, Detail.[ChargeDate]) / 7), %StartDate%), Detail.[BinLocationID], Detail.[ProductID]) AS Charge
+ LEFT JOIN [WMS_Principal] ON [WMS_Principal].[ID] = Charge.[PrincipalID]
+ LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_Principal].[CustomerID]
+ LEFT JOIN [Debtor_ML] ON [Debtor_ML].[DebtorID] = [Debtor].[ID] AND [Debtor_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Product] ON [Product].[ID] = Charge.[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [P_UOM] ON [P_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [P_UOM_ML] ON [P_UOM_ML].[ParamID] = [P_UOM].[ID] AND [P_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = Charge.[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and week')
 GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
@@ -9322,6 +10043,165 @@ SELECT [SalesOrder].*, [Debtor].[DebtorNo], [Debtor].[DebtorName]
 FROM [SalesOrder]
 LEFT JOIN [Debtor] ON [Debtor].[ID] = [SalesOrder].[CustomerID]
 GO
+-- dbo.CreatePOSBankDeposits (clsBankReconciliation.CreateDeposits): the POS takings not yet banked, gathered into bank
+-- deposits, one a bank account, day, payment type and store: a store's receipts (WarehouseID set; FolioNo '' as the
+-- reconciliation lists them) not reconciled and in no deposit; then the store's prompt payments of the same account,
+-- day and type (paid out of the takings) join that deposit. Each new deposit takes the BANK_DEPOSIT auto number after
+-- the highest one given (prefix, digits, suffix and first number as clsBankDeposit.InsertFMS_BankDeposit numbers them).
+CREATE PROCEDURE [dbo].[CreatePOSBankDeposits]
+AS
+BEGIN
+    DECLARE @Prefix NVARCHAR(50)
+    DECLARE @Suffix NVARCHAR(50)
+    DECLARE @Length INT
+    DECLARE @StartNo INT
+    DECLARE @LastNo BIGINT
+    DECLARE @LastID INT
+    SET @Prefix = ''
+    SET @Suffix = ''
+    SET @Length = 6
+    SET @StartNo = 1
+    SELECT @Prefix = ISNULL([TextField3], ''), @Suffix = ISNULL([TextField4], ''), @Length = [NumField1], @StartNo = [NumField2]
+    FROM [Param] WHERE [Param] = 'AUTO_NUMBER' AND [Code] = 'BANK_DEPOSIT'
+    SET @LastNo = ISNULL((SELECT MAX(CAST(SUBSTRING([DepositNo], LEN(@Prefix) + 1, @Length) AS BIGINT)) FROM [FMS_BankDeposit]
+                          WHERE SUBSTRING([DepositNo], 1, LEN(@Prefix)) = @Prefix AND LEN([DepositNo]) = LEN(@Prefix) + @Length + LEN(@Suffix)), @StartNo - 1)
+    SET @LastID = ISNULL((SELECT MAX([ID]) FROM [FMS_BankDeposit]), 0)
+    INSERT INTO [FMS_BankDeposit] ([BankAccountID], [WhenCreated], [UserID], [ReceiptDate], [PaymentTypeID], [WarehouseID], [IsReconciled])
+    SELECT [BankAccountID], GETDATE(), 0, CONVERT(DATE, [ReceiptDate]), [PaymentMethodID], [WarehouseID], 0
+    FROM [FMS_CashReceiptsHeader]
+    WHERE [BankDepositID] = 0 AND [WarehouseID] <> 0 AND [ReconciliatedFlag] = 0 AND [FolioNo] = ''
+    GROUP BY [BankAccountID], CONVERT(DATE, [ReceiptDate]), [PaymentMethodID], [WarehouseID]
+    UPDATE [FMS_BankDeposit]
+    SET [DepositNo] = @Prefix + RIGHT('00000000000000000000' + CAST(@LastNo + (SELECT COUNT(*) FROM [FMS_BankDeposit] AS [Earlier]
+                                                                               WHERE [Earlier].[ID] > @LastID AND [Earlier].[ID] <= [FMS_BankDeposit].[ID]) AS VARCHAR(20)), @Length) + @Suffix
+    WHERE [ID] > @LastID
+    UPDATE [FMS_CashReceiptsHeader]
+    SET [BankDepositID] = (SELECT MAX([Deposit].[ID]) FROM [FMS_BankDeposit] AS [Deposit]
+                           WHERE [Deposit].[ID] > @LastID AND [Deposit].[BankAccountID] = [FMS_CashReceiptsHeader].[BankAccountID]
+                           AND CONVERT(DATE, [Deposit].[ReceiptDate]) = CONVERT(DATE, [FMS_CashReceiptsHeader].[ReceiptDate])
+                           AND [Deposit].[PaymentTypeID] = [FMS_CashReceiptsHeader].[PaymentMethodID] AND [Deposit].[WarehouseID] = [FMS_CashReceiptsHeader].[WarehouseID])
+    WHERE [BankDepositID] = 0 AND [WarehouseID] <> 0 AND [ReconciliatedFlag] = 0 AND [FolioNo] = ''
+    UPDATE [FMS_PromptPayment]
+    SET [DepositID] = ISNULL((SELECT MAX([Deposit].[ID]) FROM [FMS_BankDeposit] AS [Deposit]
+                              WHERE [Deposit].[ID] > @LastID AND [Deposit].[BankAccountID] = [FMS_PromptPayment].[BankAccountID]
+                              AND CONVERT(DATE, [Deposit].[ReceiptDate]) = CONVERT(DATE, [FMS_PromptPayment].[PaymentDate])
+                              AND [Deposit].[PaymentTypeID] = [FMS_PromptPayment].[PaymentMethodID] AND [Deposit].[WarehouseID] = [FMS_PromptPayment].[WarehouseID]), 0)
+    WHERE [DepositID] = 0 AND [WarehouseID] <> 0 AND [ReconciliatedFlag] = 0
+END
+GO
+-- dbo.GetCashInvoiceSubLines (clsCashReceiptSubLine.GetInvoiceSubLines): what a receipt can pay on each document of the
+-- invoices chosen (@Invoices: their IDs as 8-digit blocks, up to 1000): one row a document that the invoice's lines bill
+-- (a line's NumField7 the kind of document, eWMS_DocumentType, and NumField1 its ID; TextField1 its number, DateField1
+-- its date), with what receipt @FolioID already holds on it, its payment note, and what is outstanding: the lines' amount
+-- less what the other receipts dated up to @CutOffDate paid and allowed on it. Its codes have no translations
+-- (@LanguageID).
+CREATE FUNCTION [dbo].[GetCashInvoiceSubLines] (@CutOffDate DATETIME, @Invoices NVARCHAR(MAX), @FolioID INT, @LanguageID INT)
+RETURNS TABLE
+AS
+RETURN (
+    SELECT ISNULL([Sub].[ID], 0) AS [ID], @FolioID AS [CashReceiptsHeaderID], [Doc].[DocumentRefID], [Doc].[DocumentType],
+           ISNULL([Sub].[Amount], 0) AS [Amount], ISNULL([Sub].[DiscountAmount], 0) AS [DiscountAmount], [Doc].[InvoiceID],
+           ISNULL([Sub].[Notes], ISNULL([Note].[Notes], '')) AS [Notes], ISNULL([Note].[Notes], '') AS [OrigNotes],
+           ISNULL([Inv].[InvoiceNo], '') AS [InvoiceNo], [Inv].[DateField1] AS [InvoiceDate],
+           CASE [Doc].[DocumentType] WHEN 1 THEN 'ORDER' WHEN 2 THEN 'RECEIPT' WHEN 3 THEN 'CHARGE' WHEN 4 THEN 'CREDIT' ELSE '' END AS [DocTypeCode],
+           ISNULL([Doc].[DocReference], '') AS [DocReference], [Doc].[DocumentDate], [Doc].[Amount] AS [DocumentAmount],
+           [Doc].[Amount] - ISNULL((SELECT SUM([Paid].[Amount] + [Paid].[DiscountAmount]) FROM [FMS_CashReceiptSubLine] AS [Paid]
+                                    INNER JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Paid].[CashReceiptsHeaderID]
+                                    WHERE [Paid].[InvoiceID] = [Doc].[InvoiceID] AND [Paid].[DocumentType] = [Doc].[DocumentType]
+                                    AND [Paid].[DocumentRefID] = [Doc].[DocumentRefID] AND [Paid].[CashReceiptsHeaderID] <> @FolioID
+                                    AND [Receipt].[ReceiptDate] <= @CutOffDate), 0) AS [Outstanding]
+    FROM (SELECT [Line].[InvoiceHeaderID] AS [InvoiceID], CAST([Line].[NumField7] AS INT) AS [DocumentType], CAST([Line].[NumField1] AS INT) AS [DocumentRefID],
+                 MAX([Line].[TextField1]) AS [DocReference], MIN([Line].[DateField1]) AS [DocumentDate], SUM([Line].[Amount]) AS [Amount]
+          FROM [FMS_InvoiceLines] AS [Line]
+          INNER JOIN (SELECT CAST(SUBSTRING(@Invoices, ([D1].[N] + 10 * [D2].[N] + 100 * [D3].[N]) * 8 + 1, 8) AS INT) AS [InvoiceID]
+                      FROM (SELECT 0 AS [N] UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5 UNION ALL SELECT 6 UNION ALL SELECT 7 UNION ALL SELECT 8 UNION ALL SELECT 9) AS [D1]
+                      CROSS JOIN (SELECT 0 AS [N] UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5 UNION ALL SELECT 6 UNION ALL SELECT 7 UNION ALL SELECT 8 UNION ALL SELECT 9) AS [D2]
+                      CROSS JOIN (SELECT 0 AS [N] UNION ALL SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5 UNION ALL SELECT 6 UNION ALL SELECT 7 UNION ALL SELECT 8 UNION ALL SELECT 9) AS [D3]
+                      WHERE ([D1].[N] + 10 * [D2].[N] + 100 * [D3].[N]) * 8 < LEN(@Invoices)) AS [Chosen] ON [Chosen].[InvoiceID] = [Line].[InvoiceHeaderID]
+          GROUP BY [Line].[InvoiceHeaderID], CAST([Line].[NumField7] AS INT), CAST([Line].[NumField1] AS INT)) AS [Doc]
+    INNER JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Doc].[InvoiceID]
+    LEFT JOIN [FMS_CashReceiptSubLine] AS [Sub] ON [Sub].[CashReceiptsHeaderID] = @FolioID AND [Sub].[InvoiceID] = [Doc].[InvoiceID]
+                                               AND [Sub].[DocumentType] = [Doc].[DocumentType] AND [Sub].[DocumentRefID] = [Doc].[DocumentRefID]
+    LEFT JOIN [FMS_DebtorPaymentNote] AS [Note] ON [Note].[DocumentType] = [Doc].[DocumentType] AND [Note].[DocumentRefID] = [Doc].[DocumentRefID]
+)
+GO
+-- The stored statements of receipts, payments and the debtor statement (clsCashReceiptSubLine.PopulateCashReceiptSubLines,
+-- clsCashReceiptsLines.GetCashReceiptLinesDetails, clsCreditorPaymentsLines.GetCreditorPaymentsLinesDetails,
+-- clsDebtorAccountPrint): a document's kind is its DOCUMENT_REF_TYPE row's NumField1 (eDocumentReferenceType).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdCashReceiptAllocation',
+ 'SELECT [Sub].[ID], [Sub].[CashReceiptsHeaderID], [Sub].[DocumentRefID], [Sub].[DocumentType], [Sub].[Amount], [Sub].[DiscountAmount], [Sub].[InvoiceID], ISNULL([Sub].[Notes], '''') AS [Notes], ISNULL([Inv].[InvoiceNo], '''') AS [InvoiceNo], [Inv].[DateField1] AS [InvoiceDate], CASE [Sub].[DocumentType] WHEN 1 THEN ''ORDER'' WHEN 2 THEN ''RECEIPT'' WHEN 3 THEN ''CHARGE'' WHEN 4 THEN ''CREDIT'' ELSE '''' END AS [DocTypeCode], ISNULL([Doc].[DocReference], '''') AS [DocReference], [Doc].[DocumentDate] FROM [FMS_CashReceiptSubLine] AS [Sub] LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Sub].[InvoiceID] LEFT JOIN (SELECT [Line].[InvoiceHeaderID], CAST([Line].[NumField7] AS INT) AS [DocumentType], CAST([Line].[NumField1] AS INT) AS [DocumentRefID], MAX([Line].[TextField1]) AS [DocReference], MIN([Line].[DateField1]) AS [DocumentDate] FROM [FMS_InvoiceLines] AS [Line] WHERE [Line].[InvoiceHeaderID] IN (SELECT [InvoiceID] FROM [FMS_CashReceiptSubLine] WHERE [CashReceiptsHeaderID] = %CashReceiptID%) GROUP BY [Line].[InvoiceHeaderID], CAST([Line].[NumField7] AS INT), CAST([Line].[NumField1] AS INT)) AS [Doc] ON [Doc].[InvoiceHeaderID] = [Sub].[InvoiceID] AND [Doc].[DocumentType] = [Sub].[DocumentType] AND [Doc].[DocumentRefID] = [Sub].[DocumentRefID] WHERE [Sub].[CashReceiptsHeaderID] = %CashReceiptID% AND (%InvoiceID% = 0 OR [Sub].[InvoiceID] = %InvoiceID%)',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A receipt''s allocations to the documents its invoices bill: %CashReceiptID% the receipt, %InvoiceID% one invoice (0 every one).', 'Receipt allocations'),
+('grdCashReceiptLines',
+ 'SELECT * FROM (SELECT [Line].[ID], [Line].[CashReceiptsHeaderID], [Line].[DocRefTypeID], [Line].[DocRefID], [Line].[AmountPaid], [Line].[DiscountAllowed], [Line].[WithholdingTaxAmount], [Line].[Adjustments], ISNULL([Debtor].[DebtorNo], '''') AS [Debtor], ISNULL([DocType_ML].[Description], ISNULL([DocType].[Description], '''')) AS [DocType], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceNo] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptNo] END, '''') AS [DocumentNo], CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[TextField13] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Description] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[PaymentReference] END AS [Reference], CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[DateField1] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalDate] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[TranDate] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptDate] END AS [DocumentDate], ISNULL([Inv].[ConsolidateInv], 0) AS [ConsolidateInv], CASE WHEN [InvRecType].[ID] IS NULL THEN 0 ELSE 1 END AS [ServiceInv], CASE WHEN [Inv].[ID] IS NOT NULL AND [Inv].[ExchangeRate] <> 0 THEN [Inv].[ExchangeRate] WHEN [Journal].[ID] IS NOT NULL AND [Journal].[ExchangeRate] <> 0 THEN [Journal].[ExchangeRate] WHEN [Receipt].[ID] IS NOT NULL AND [Receipt].[ExchangeRate] <> 0 THEN [Receipt].[ExchangeRate] ELSE 1 END AS [ExchangeRate] FROM [FMS_CashReceiptsLines] AS [Line] LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Line].[DocRefTypeID] LEFT JOIN [Param_ML] AS [DocType_ML] ON [DocType_ML].[ParamID] = [DocType].[ID] AND [DocType_ML].[LanguageID] = %LangID% LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] IN (1, 4) LEFT JOIN [Param] AS [InvRecType] ON [InvRecType].[ID] = [Inv].[Type_InvCred] AND [InvRecType].[NumField1] = 4 LEFT JOIN [FMS_DebtorJournal] AS [Journal] ON [Journal].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] = 12 LEFT JOIN [FMS_DebtorInitialLoad] AS [Initial] ON [Initial].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] = 13 LEFT JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] IN (5, 6, 20) LEFT JOIN [FMS_CashReceiptsHeader] AS [Header] ON [Header].[ID] = [Line].[CashReceiptsHeaderID] LEFT JOIN [Debtor] ON [Debtor].[ID] = COALESCE([Inv].[CustID], [Journal].[DebtorID], [Initial].[DebtorID], [Receipt].[CustomerID], [Header].[CustomerID])) AS [CashReceiptLines] %WHERE_Condition%',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A receipt''s lines with the debtor and document each pays: %WHERE_Condition% the receipt, %LangID% the language.', 'Receipt lines'),
+('grdCreditorPaymentLines',
+ 'SELECT * FROM (SELECT [Line].[ID], [Line].[CreditorPaymentsHeaderID], [Line].[DocRefTypeID], [Line].[DocRefID], [Line].[AmountPaid], [Line].[WithholdingTaxAmount], [Line].[Adjustments], ISNULL([Line].[PaymentReference], '''') AS [PaymentReference], [First].[OriginalAmount], [First].[OriginalDate], [First].[DueDate], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceRef] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] END, '''') AS [Reference], CASE WHEN [Inv].[ID] IS NOT NULL AND [Inv].[ExchangeRate] <> 0 THEN [Inv].[ExchangeRate] WHEN [Journal].[ID] IS NOT NULL AND [Journal].[ExchangeRate] <> 0 THEN [Journal].[ExchangeRate] ELSE 1 END AS [ExchangeRate] FROM [FMS_CreditorPaymentsLines] AS [Line] LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Line].[DocRefTypeID] LEFT JOIN [FMS_CreditorInvoice] AS [Inv] ON [Inv].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] IN (8, 10) LEFT JOIN [FMS_CreditorJournal] AS [Journal] ON [Journal].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] = 11 LEFT JOIN [FMS_CreditorInitialLoad] AS [Initial] ON [Initial].[ID] = [Line].[DocRefID] AND [DocType].[NumField1] = 14 LEFT JOIN [FMS_CreditorTransaction] AS [First] ON [First].[ID] = (SELECT MIN([T].[ID]) FROM [FMS_CreditorTransaction] AS [T] WHERE [T].[DocumentTypeID] = [Line].[DocRefTypeID] AND [T].[DocumentReferenceID] = [Line].[DocRefID])) AS [CreditorPaymentLines] %WHERE_Condition%',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A payment''s lines with the document each pays, its first posting''s amount and dates: %WHERE_Condition% the payment.', 'Payment lines'),
+('grdDebtorAcctTxn',
+ 'SELECT * FROM (SELECT [Lines].*, CASE WHEN [Lines].[PaymentReferenceID] = 0 OR [Lines].[PaymentReferenceID] = [Lines].[DocumentReferenceID] THEN [Lines].[Reference] END AS [OtherReference] FROM (SELECT [Txn].[ID], [Txn].[DebtorID], [Txn].[DocumentTypeID], [Txn].[DocumentReferenceID], [Txn].[PaymentTypeID], [Txn].[PaymentReferenceID], [Txn].[HideOnStatement], [Txn].[RecordDate] AS [RecDate], ISNULL([Txn].[TransactionDate], [Txn].[RecordDate]) AS [TxnDate], [Txn].[TransactionAmount] AS [TxnAmount], [TxnPeriod].[GLPeriod], ISNULL([TxnType_ML].[Description], ISNULL([TxnType].[Description], '''')) AS [TransType], ISNULL([DocType].[Code], '''') AS [DocType], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceNo] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptNo] END, '''') AS [Reference], CASE WHEN [PayReceipt].[ID] IS NOT NULL THEN [PayReceipt].[ReceiptNo] WHEN [PayJournal].[ID] IS NOT NULL THEN [PayJournal].[JournalNo] WHEN [PayCredit].[ID] IS NOT NULL THEN [PayCredit].[InvoiceNo] END AS [PymtReference], (SELECT SUM([DocTxn].[TransactionAmount]) FROM [FMS_DebtorTransaction] AS [DocTxn] INNER JOIN [FMS_GL_Calendar] AS [DocPeriod] ON [DocPeriod].[ID] = [DocTxn].[GLPeriodID] WHERE [DocTxn].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [DocTxn].[DocumentReferenceID] = [Txn].[DocumentReferenceID] AND [DocPeriod].[GLPeriod] <= %PERIOD%) AS [OS_BALANCE] FROM [FMS_DebtorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN [Debtor] ON [Debtor].[ID] = [Txn].[DebtorID] LEFT JOIN [Param] AS [TxnType] ON [TxnType].[ID] = [Txn].[TransactionTypeID] LEFT JOIN [Param_ML] AS [TxnType_ML] ON [TxnType_ML].[ParamID] = [TxnType].[ID] AND [TxnType_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Txn].[DocumentTypeID] LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (1, 4) LEFT JOIN [FMS_DebtorJournal] AS [Journal] ON [Journal].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 12 LEFT JOIN [FMS_DebtorInitialLoad] AS [Initial] ON [Initial].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 13 LEFT JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (3, 5, 6, 20) LEFT JOIN [Param] AS [PayType] ON [PayType].[ID] = [Txn].[PaymentTypeID] LEFT JOIN [FMS_CashReceiptsHeader] AS [PayReceipt] ON [PayReceipt].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 3 LEFT JOIN [FMS_DebtorJournal] AS [PayJournal] ON [PayJournal].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 12 LEFT JOIN [FMS_InvoiceHeader] AS [PayCredit] ON [PayCredit].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 4 WHERE ([Txn].[DebtorID] = %DEBTOR_ID% OR (%IncludeChildDebtors% = 1 AND [Debtor].[ParentID] = %DEBTOR_ID%)) AND [TxnPeriod].[GLPeriod] <= %PERIOD%) AS [Lines] WHERE [Lines].[OS_BALANCE] <> 0 OR [Lines].[GLPeriod] = %PERIOD%) AS [DebtorAcctTxn]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A debtor''s statement: each posting up to period %PERIOD% of its documents still owing then, and every posting of the period; %DEBTOR_ID% the debtor, %IncludeChildDebtors% 1 with its children, %LangID% the language.', 'Debtor statement'),
+('grdDebtorAcctTxn_Statement',
+ 'SELECT * FROM (SELECT [Lines].*, CASE WHEN [Lines].[PaymentReferenceID] = 0 OR [Lines].[PaymentReferenceID] = [Lines].[DocumentReferenceID] THEN [Lines].[Reference] END AS [OtherReference] FROM (SELECT [Txn].[ID], [Txn].[DebtorID], [Txn].[DocumentTypeID], [Txn].[DocumentReferenceID], [Txn].[PaymentTypeID], [Txn].[PaymentReferenceID], [Txn].[HideOnStatement], [Txn].[RecordDate] AS [RecDate], ISNULL([Txn].[TransactionDate], [Txn].[RecordDate]) AS [TxnDate], [Txn].[TransactionAmount] AS [TxnAmount], [TxnPeriod].[GLPeriod], ISNULL([TxnType_ML].[Description], ISNULL([TxnType].[Description], '''')) AS [TransType], ISNULL([DocType].[Code], '''') AS [DocType], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceNo] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptNo] END, '''') AS [Reference], CASE WHEN [PayReceipt].[ID] IS NOT NULL THEN [PayReceipt].[ReceiptNo] WHEN [PayJournal].[ID] IS NOT NULL THEN [PayJournal].[JournalNo] WHEN [PayCredit].[ID] IS NOT NULL THEN [PayCredit].[InvoiceNo] END AS [PymtReference], (SELECT SUM([DocTxn].[TransactionAmount]) FROM [FMS_DebtorTransaction] AS [DocTxn] INNER JOIN [FMS_GL_Calendar] AS [DocPeriod] ON [DocPeriod].[ID] = [DocTxn].[GLPeriodID] WHERE [DocTxn].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [DocTxn].[DocumentReferenceID] = [Txn].[DocumentReferenceID] AND [DocPeriod].[GLPeriod] <= %PERIOD%) AS [OS_BALANCE] FROM [FMS_DebtorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN [Debtor] ON [Debtor].[ID] = [Txn].[DebtorID] LEFT JOIN [Param] AS [TxnType] ON [TxnType].[ID] = [Txn].[TransactionTypeID] LEFT JOIN [Param_ML] AS [TxnType_ML] ON [TxnType_ML].[ParamID] = [TxnType].[ID] AND [TxnType_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Txn].[DocumentTypeID] LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (1, 4) LEFT JOIN [FMS_DebtorJournal] AS [Journal] ON [Journal].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 12 LEFT JOIN [FMS_DebtorInitialLoad] AS [Initial] ON [Initial].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 13 LEFT JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (3, 5, 6, 20) LEFT JOIN [Param] AS [PayType] ON [PayType].[ID] = [Txn].[PaymentTypeID] LEFT JOIN [FMS_CashReceiptsHeader] AS [PayReceipt] ON [PayReceipt].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 3 LEFT JOIN [FMS_DebtorJournal] AS [PayJournal] ON [PayJournal].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 12 LEFT JOIN [FMS_InvoiceHeader] AS [PayCredit] ON [PayCredit].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 4 WHERE ([Txn].[DebtorID] = %DEBTOR_ID% OR (%IncludeChildDebtors% = 1 AND [Debtor].[ParentID] = %DEBTOR_ID%)) AND [TxnPeriod].[GLPeriod] <= %PERIOD%) AS [Lines] WHERE [Lines].[OS_BALANCE] <> 0) AS [DebtorAcctTxn]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A debtor''s statement of outstanding documents only: each posting up to period %PERIOD% of its documents still owing then; %DEBTOR_ID%, %IncludeChildDebtors%, %LangID% as grdDebtorAcctTxn.', 'Debtor statement, outstanding only'),
+('grdDebtorAcctTxn_InvOnly',
+ 'SELECT * FROM (SELECT [Lines].*, CASE WHEN [Lines].[PaymentReferenceID] = 0 OR [Lines].[PaymentReferenceID] = [Lines].[DocumentReferenceID] THEN [Lines].[Reference] END AS [OtherReference], CASE WHEN [Lines].[PaymentReferenceID] <> 0 AND [Lines].[PaymentReferenceID] <> [Lines].[DocumentReferenceID] THEN [Lines].[TxnAmount] END AS [PaymentAmount] FROM (SELECT [Txn].[ID], [Txn].[DebtorID], [Txn].[DocumentTypeID], [Txn].[DocumentReferenceID], [Txn].[PaymentTypeID], [Txn].[PaymentReferenceID], [Txn].[HideOnStatement], [Txn].[RecordDate] AS [RecDate], ISNULL([Txn].[TransactionDate], [Txn].[RecordDate]) AS [TxnDate], [Txn].[TransactionAmount] AS [TxnAmount], [TxnPeriod].[GLPeriod], ISNULL([TxnType_ML].[Description], ISNULL([TxnType].[Description], '''')) AS [TransType], ISNULL([DocType].[Code], '''') AS [DocType], ISNULL(CASE WHEN [Inv].[ID] IS NOT NULL THEN [Inv].[InvoiceNo] WHEN [Journal].[ID] IS NOT NULL THEN [Journal].[JournalNo] WHEN [Initial].[ID] IS NOT NULL THEN [Initial].[Reference] WHEN [Receipt].[ID] IS NOT NULL THEN [Receipt].[ReceiptNo] END, '''') AS [Reference], CASE WHEN [PayReceipt].[ID] IS NOT NULL THEN [PayReceipt].[ReceiptNo] WHEN [PayJournal].[ID] IS NOT NULL THEN [PayJournal].[JournalNo] WHEN [PayCredit].[ID] IS NOT NULL THEN [PayCredit].[InvoiceNo] END AS [PymtReference], (SELECT SUM([DocTxn].[TransactionAmount]) FROM [FMS_DebtorTransaction] AS [DocTxn] INNER JOIN [FMS_GL_Calendar] AS [DocPeriod] ON [DocPeriod].[ID] = [DocTxn].[GLPeriodID] WHERE [DocTxn].[DocumentTypeID] = [Txn].[DocumentTypeID] AND [DocTxn].[DocumentReferenceID] = [Txn].[DocumentReferenceID] AND [DocPeriod].[GLPeriod] <= %PERIOD%) AS [OS_BALANCE] FROM [FMS_DebtorTransaction] AS [Txn] INNER JOIN [FMS_GL_Calendar] AS [TxnPeriod] ON [TxnPeriod].[ID] = [Txn].[GLPeriodID] INNER JOIN [Debtor] ON [Debtor].[ID] = [Txn].[DebtorID] LEFT JOIN [Param] AS [TxnType] ON [TxnType].[ID] = [Txn].[TransactionTypeID] LEFT JOIN [Param_ML] AS [TxnType_ML] ON [TxnType_ML].[ParamID] = [TxnType].[ID] AND [TxnType_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [DocType] ON [DocType].[ID] = [Txn].[DocumentTypeID] LEFT JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (1, 4) LEFT JOIN [FMS_DebtorJournal] AS [Journal] ON [Journal].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 12 LEFT JOIN [FMS_DebtorInitialLoad] AS [Initial] ON [Initial].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] = 13 LEFT JOIN [FMS_CashReceiptsHeader] AS [Receipt] ON [Receipt].[ID] = [Txn].[DocumentReferenceID] AND [DocType].[NumField1] IN (3, 5, 6, 20) LEFT JOIN [Param] AS [PayType] ON [PayType].[ID] = [Txn].[PaymentTypeID] LEFT JOIN [FMS_CashReceiptsHeader] AS [PayReceipt] ON [PayReceipt].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 3 LEFT JOIN [FMS_DebtorJournal] AS [PayJournal] ON [PayJournal].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 12 LEFT JOIN [FMS_InvoiceHeader] AS [PayCredit] ON [PayCredit].[ID] = [Txn].[PaymentReferenceID] AND [PayType].[NumField1] = 4 WHERE ([Txn].[DebtorID] = %DEBTOR_ID% OR (%IncludeChildDebtors% = 1 AND [Debtor].[ParentID] = %DEBTOR_ID%)) AND [TxnPeriod].[GLPeriod] <= %PERIOD%) AS [Lines] WHERE [Lines].[OS_BALANCE] <> 0 OR [Lines].[GLPeriod] = %PERIOD%) AS [DebtorAcctTxn]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A debtor''s invoice statement: as grdDebtorAcctTxn, with each payment''s amount as PaymentAmount.', 'Debtor invoice statement')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
+VALUES ('grdCashReceiptAllocation', 'InvoiceNo', 'Invoice', '', 1, 100),
+       ('grdCashReceiptAllocation', 'DocTypeCode', 'Type', '', 2, 60),
+       ('grdCashReceiptAllocation', 'DocReference', 'Document', '', 3, 120),
+       ('grdCashReceiptAllocation', 'DocumentDate', 'Date', 'd', 4, 90),
+       ('grdCashReceiptAllocation', 'Amount', 'Paid', 'N2', 5, 90),
+       ('grdCashReceiptAllocation', 'DiscountAmount', 'Discount', 'N2', 6, 90),
+       ('grdCashReceiptAllocation', 'Notes', 'Notes', '', 7, 200),
+       ('grdCashReceiptLines', 'Debtor', 'Debtor', '', 1, 90),
+       ('grdCashReceiptLines', 'DocType', 'Type', '', 2, 100),
+       ('grdCashReceiptLines', 'DocumentNo', 'Document', '', 3, 110),
+       ('grdCashReceiptLines', 'Reference', 'Reference', '', 4, 150),
+       ('grdCashReceiptLines', 'DocumentDate', 'Date', 'd', 5, 90),
+       ('grdCashReceiptLines', 'AmountPaid', 'Paid', 'N2', 6, 90),
+       ('grdCashReceiptLines', 'DiscountAllowed', 'Discount', 'N2', 7, 90),
+       ('grdCashReceiptLines', 'Adjustments', 'Adjustments', 'N2', 8, 90),
+       ('grdCashReceiptLines', 'WithholdingTaxAmount', 'Withholding tax', 'N2', 9, 90),
+       ('grdCreditorPaymentLines', 'Reference', 'Reference', '', 1, 150),
+       ('grdCreditorPaymentLines', 'OriginalDate', 'Date', 'd', 2, 90),
+       ('grdCreditorPaymentLines', 'DueDate', 'Due', 'd', 3, 90),
+       ('grdCreditorPaymentLines', 'OriginalAmount', 'Amount', 'N2', 4, 90),
+       ('grdCreditorPaymentLines', 'AmountPaid', 'Paid', 'N2', 5, 90),
+       ('grdCreditorPaymentLines', 'Adjustments', 'Adjustments', 'N2', 6, 90),
+       ('grdCreditorPaymentLines', 'WithholdingTaxAmount', 'Withholding tax', 'N2', 7, 90),
+       ('grdCreditorPaymentLines', 'PaymentReference', 'Payment reference', '', 8, 150)
+GO
+-- The files attached to an e-mailed invoice (clsInvoiceAttachment.CreateAttachment, from clsEmailLog): a warehouse invoice's lines,
+-- and a consignment invoice's consignments (a line's NumField1 its consignment); %InvoiceID% the invoice.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('frmWarehouseInvoice_FileAttachment',
+ 'SELECT [Inv].[InvoiceNo], [Line].[LineID] AS [Line], ISNULL([Line].[TextField1], '''') AS [Document], [Line].[DateField1] AS [DocumentDate], ISNULL([Line].[Notes], '''') AS [Description], [Line].[Qty] AS [Quantity], [Line].[NumField2] AS [SubTotal], [Line].[NumField3] AS [Tax], [Line].[Amount] AS [Total] FROM [FMS_InvoiceLines] AS [Line] INNER JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Line].[InvoiceHeaderID] WHERE [Line].[InvoiceHeaderID] = %InvoiceID% ORDER BY [Line].[LineID]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A warehouse invoice''s lines: %InvoiceID% the invoice.', 'Warehouse invoice attachment'),
+('frmConsignmentInvoice_ConsignmentListing',
+ 'SELECT [Inv].[InvoiceNo], ISNULL([Con].[Consignment_Number], '''') AS [ConsignmentNo], [Con].[Consignment_Date] AS [ConsignmentDate], ISNULL([Con].[CustomerReference], '''') AS [CustomerReference], ISNULL([Con].[SenderName], '''') AS [Sender], ISNULL([Con].[ReceiverName], '''') AS [Receiver], [Line].[Amount] AS [Total] FROM [FMS_InvoiceLines] AS [Line] INNER JOIN [FMS_InvoiceHeader] AS [Inv] ON [Inv].[ID] = [Line].[InvoiceHeaderID] LEFT JOIN [TMS_Consignment] AS [Con] ON [Con].[ID] = [Line].[NumField1] WHERE [Line].[InvoiceHeaderID] = %InvoiceID% ORDER BY [Line].[LineID]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A consignment invoice''s consignments: %InvoiceID% the invoice.', 'Consignment invoice attachment')
+GO
+-- The cash receipt statuses (NumField1 holds e_CashReceiptStatus): a rolled-back receipt is Corrected, its reversal Correcting.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CASH_RECEIPT_STATUS', 'ENT', 'Entered', 0), ('CASH_RECEIPT_STATUS', 'CORR', 'Corrected', 1), ('CASH_RECEIPT_STATUS', 'CRNG', 'Correcting', 2)
+GO
+-- The debtor statement's layout (DEBTOR_ACCOUNT_PRINTINGFORMAT, clsDebtorAccountPrint): each Code a section, TextField4 its
+-- markup, NumField1 its height and NumField2 the page height (DocumentHeader); the lines stand at %LineY1% from the page top.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated])
+VALUES ('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'DocumentHeader', 'Statement header',
+ '<REPORT WIDTH="210" HEIGHT="297" FONT-NAME="Arial" FONT-SIZE="9"><HEADER HEIGHT="0"><LABEL X="10" Y="10" WIDTH="100" HEIGHT="8" FONT-SIZE="14" FONT-BOLD="TRUE">Statement</LABEL><LABEL X="120" Y="10" WIDTH="80" HEIGHT="6" ALIGN="RIGHT">%StatementPeriod% %StatementEndDate%</LABEL><LABEL X="10" Y="22" WIDTH="90" HEIGHT="20" WRAP-TEXT="TRUE">%CompanyInfo%</LABEL><LABEL X="110" Y="22" WIDTH="90" HEIGHT="25" WRAP-TEXT="TRUE">%DebtorDetails%</LABEL><LABEL X="10" Y="52" WIDTH="25" HEIGHT="5" FONT-BOLD="TRUE">Date</LABEL><LABEL X="36" Y="52" WIDTH="33" HEIGHT="5" FONT-BOLD="TRUE">Type</LABEL><LABEL X="70" Y="52" WIDTH="48" HEIGHT="5" FONT-BOLD="TRUE">Reference</LABEL><LABEL X="120" Y="52" WIDTH="24" HEIGHT="5" ALIGN="RIGHT" FONT-BOLD="TRUE">Debit</LABEL><LABEL X="145" Y="52" WIDTH="24" HEIGHT="5" ALIGN="RIGHT" FONT-BOLD="TRUE">Credit</LABEL><LABEL X="170" Y="52" WIDTH="30" HEIGHT="5" ALIGN="RIGHT" FONT-BOLD="TRUE">Balance</LABEL><LINE X1="10" Y1="58" X2="200" Y2="58"/></HEADER>',
+ 60, 297, GETDATE()),
+('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'DebtorName', 'Debtor heading',
+ '<BODY HEIGHT="0"><LABEL X="10" Y="%LineY1%" WIDTH="150" HEIGHT="5" FONT-BOLD="TRUE">%DebtorNo% %DebtorName%</LABEL></BODY>', 6, 0, GETDATE()),
+('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'LineDetail', 'Statement line',
+ '<BODY HEIGHT="0"><LABEL X="10" Y="%LineY1%" WIDTH="25" HEIGHT="5">%RecDate%</LABEL><LABEL X="36" Y="%LineY1%" WIDTH="33" HEIGHT="5">%TransType%</LABEL><LABEL X="70" Y="%LineY1%" WIDTH="48" HEIGHT="5">%Reference%</LABEL><LABEL X="120" Y="%LineY1%" WIDTH="24" HEIGHT="5" ALIGN="RIGHT">%Debit%</LABEL><LABEL X="145" Y="%LineY1%" WIDTH="24" HEIGHT="5" ALIGN="RIGHT">%Credit%</LABEL><LABEL X="170" Y="%LineY1%" WIDTH="30" HEIGHT="5" ALIGN="RIGHT">%OS_BALANCE%</LABEL></BODY>', 5, 0, GETDATE()),
+('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'PageFooter', 'Page footer',
+ '<FOOTER HEIGHT="0"><LABEL X="10" Y="282" WIDTH="190" HEIGHT="5" ALIGN="CENTER">Continued: page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 20, 0, GETDATE()),
+('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'DocumentFooter', 'Statement footer with the ageing',
+ '<FOOTER HEIGHT="0"><LINE X1="10" Y1="262" X2="200" Y2="262"/><LABEL X="10" Y="264" WIDTH="30" HEIGHT="5">Current</LABEL><LABEL X="42" Y="264" WIDTH="30" HEIGHT="5">30 days</LABEL><LABEL X="74" Y="264" WIDTH="30" HEIGHT="5">60 days</LABEL><LABEL X="106" Y="264" WIDTH="30" HEIGHT="5">90 days</LABEL><LABEL X="138" Y="264" WIDTH="30" HEIGHT="5">120 days</LABEL><LABEL X="170" Y="264" WIDTH="30" HEIGHT="5" FONT-BOLD="TRUE">Total due</LABEL><LABEL X="10" Y="270" WIDTH="30" HEIGHT="5">%CURRENT%</LABEL><LABEL X="42" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE30%</LABEL><LABEL X="74" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE60%</LABEL><LABEL X="106" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE90%</LABEL><LABEL X="138" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE120%</LABEL><LABEL X="170" Y="270" WIDTH="30" HEIGHT="5" FONT-BOLD="TRUE">%TOTALDUE%</LABEL><LABEL X="10" Y="282" WIDTH="190" HEIGHT="5" ALIGN="CENTER">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 35, 0, GETDATE())
+GO
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
 -- (issue 16 writes here)
 -- Employees (clsEmployee) and their names by language; time cards and shift notes point at them.
@@ -10332,47 +11212,14 @@ BEGIN
         SELECT [C].[ID], [S].[Depth] + 1
         FROM [FML_BatchCard] [C]
         INNER JOIN [SubBatches] [S] ON [C].[ParentBatchCardID] = [S].[ID] AND [C].[ID] <> [S].[ID]
-    ),
-    [Numbered] ([ID], [Depth], [N]) AS (
-        SELECT [ID], [Depth], ROW_NUMBER() OVER (ORDER BY [Depth] DESC, [ID])
-        FROM [SubBatches]
-    ),
-    [Joined] ([N], [IDs], [Depths]) AS (
-        SELECT [N], CAST([ID] AS NVARCHAR(MAX)), CAST([Depth] AS NVARCHAR(MAX))
-        FROM [Numbered]
-        WHERE [N] = 1
-        UNION ALL
-        SELECT [X].[N], [J].[IDs] + ',' + CAST([X].[ID] AS NVARCHAR(MAX)), [J].[Depths] + ',' + CAST([X].[Depth] AS NVARCHAR(MAX))
-        FROM [Joined] [J]
-        INNER JOIN [Numbered] [X] ON [X].[N] = [J].[N] + 1
     )
-    SELECT ISNULL((SELECT TOP 1 [IDs] FROM [Joined] ORDER BY [N] DESC), '') AS [BatchCardIDs],
-           ISNULL((SELECT TOP 1 [Depths] FROM [Joined] ORDER BY [N] DESC), '') AS [Depths]
-END
-GO
--- shared with warehouse: a product's unit cost on a date (dbo.GetProductCost(ProductID, date), clsFormulaLine): the cost
--- price of its latest [ProductCost] row effective on or before the date; 0 when it has none.
-CREATE FUNCTION dbo.GetProductCost (@ProductID INT, @CostDate DATETIME)
-RETURNS DECIMAL(18,6)
-AS
-BEGIN
-    RETURN ISNULL((SELECT TOP 1 [CostPrice] FROM [ProductCost]
-                   WHERE [ProductID] = @ProductID AND [EffectiveDate] <= @CostDate
-                   ORDER BY [EffectiveDate] DESC, [ID] DESC), 0)
+    SELECT ISNULL(STRING_AGG(CAST([ID] AS NVARCHAR(MAX)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [BatchCardIDs],
+           ISNULL(STRING_AGG(CAST([Depth] AS NVARCHAR(MAX)), ',') WITHIN GROUP (ORDER BY [Depth] DESC, [ID]), '') AS [Depths]
+    FROM [SubBatches]
 END
 GO
 -- shared with warehouse: a quantity of a product in one of its units turned into its stock on hand unit
 -- (dbo.ConvertToProductUOM(ProductID, UOMID, Qty)): times the ConversionQty of the product's [ProdAltUOM] row for that
--- unit, as ClsUnitOfMeasure.GetStockOnHandUOMQty does; a unit with no row counts one for one.
-CREATE FUNCTION dbo.ConvertToProductUOM (@ProductID INT, @UOMID INT, @Quantity DECIMAL(18,6))
-RETURNS DECIMAL(18,6)
-AS
-BEGIN
-    RETURN @Quantity * ISNULL((SELECT TOP 1 [ConversionQty] FROM [ProdAltUOM]
-                               WHERE [ProductID] = @ProductID AND [UOMID] = @UOMID
-                               ORDER BY [Active] DESC, [ID]), 1)
-END
-GO
 -- The theoretical unit costs of a product made by its default formula (dbo.GetFormulaCosts in clsMFG_CostUpdate):
 -- one row per product. Material and packaging: the formula's ingredient and packaging lines, each at its cost on the
 -- date (the customer's cost when @PricingMethod is 1 and the customer has one; with @DrillDown 1 an ingredient made by
@@ -10520,79 +11367,6 @@ END
 GO
 -- Products (shared with warehouse): a product's shelf life in days, its ShelfLifeInterval counted in the INTERVAL row's unit
 -- (NumField1 an EnumIntervalType: day 1, week 7, month 30, year 365 days); 0 when it has none.
-CREATE FUNCTION [dbo].[GetProductShelfLifeDays] (@ProductID INT)
-RETURNS INT
-AS
-BEGIN
-    DECLARE @Days INT
-    SELECT @Days = Product.ShelfLifeInterval * CASE P_Interval.NumField1 WHEN 1 THEN 1 WHEN 2 THEN 7 WHEN 3 THEN 30 WHEN 4 THEN 365 ELSE 0 END
-    FROM Product
-    LEFT JOIN Param AS P_Interval ON P_Interval.ID = Product.ShelfLifeIntervalID
-    WHERE Product.ID = @ProductID
-    RETURN ISNULL(@Days, 0)
-END
-GO
--- Pick bins (shared with warehouse): the stock of a product in a warehouse that a pick on @PickDate may take, one row a bin
--- batch (ID the WMS_ProdWHBatchBin row): its loose stock with PackageID 0, and each undespatched package in the bin with its
--- own PackageID and quantity; rows with no stock are left out. @PrincipalID -1 takes every principal's stock, @SerialBatchID 0
--- every batch. BarredFlag and AccessRating come from the bin's access rating (BIN_ACCESS: FlagField1, NumField1); PickRating
--- puts pick faces first, then stock that covers @Quantity alone. ShelfLifeRemainingPerc is the use-by date's share of the
--- product's shelf life left on @PickDate, worked out when asked (@CalcShelfLifePerc 1) or when @MinShelfLifePerc keeps
--- out stock below it (stock with no use-by date or no shelf life stays).
-CREATE FUNCTION [dbo].[GetPickBins] (@ProductID INT, @PrincipalID INT, @WarehouseID INT, @PickDate DATETIME, @Quantity DECIMAL(18,6),
-    @SerialBatchID INT, @MinShelfLifePerc INT, @CalcShelfLifePerc INT)
-RETURNS TABLE
-AS
-RETURN (
-    SELECT Stock.ID, Stock.ProductID, Stock.PrincipalID, Stock.WarehouseID, Stock.BinLocationID, Stock.PackageID, Stock.PalletNo,
-        Stock.Serial_Batch, Stock.GradeID, Stock.SOHQty, Stock.ReservedQty, Stock.UseByDate, Stock.MfgDate, Stock.LastReceiptDate,
-        Stock.ProdWHBatchID, Stock.BarredFlag, Stock.AccessRating,
-        Stock.PickfaceFlag * 2 + CASE WHEN Stock.SOHQty - Stock.ReservedQty >= @Quantity THEN 1 ELSE 0 END AS PickRating,
-        Stock.ProductShelfLifeInDays,
-        CASE WHEN (@CalcShelfLifePerc = 1 OR @MinShelfLifePerc > 0) AND Stock.UseByDate IS NOT NULL AND Stock.ProductShelfLifeInDays > 0
-             THEN CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) ELSE 0 END AS ShelfLifeRemainingPerc
-    FROM (
-        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
-            0 AS PackageID, '' AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
-            BatchBin.SOHQty - ISNULL((SELECT SUM(WMS_PackageLine.Quantity) FROM WMS_PackageLine
-                INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID
-                WHERE WMS_Package.IsDespatched = 0 AND WMS_Package.WarehouseID = BatchBin.WarehouseID
-                AND WMS_Package.BinLocationID = BatchBin.BinLocationID AND WMS_PackageLine.ProductID = BatchBin.ProductID
-                AND ISNULL(WMS_PackageLine.SerialBatch, '') = BatchBin.Serial_Batch AND WMS_PackageLine.GradeID = BatchBin.GradeID), 0) AS SOHQty,
-            BatchBin.ReservedQty, BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
-            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
-                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
-                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
-            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
-            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
-        FROM WMS_ProdWHBatchBin AS BatchBin
-        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
-        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
-        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
-        UNION ALL
-        SELECT BatchBin.ID, BatchBin.ProductID, BatchBin.PrincipalID, BatchBin.WarehouseID, BatchBin.BinLocationID,
-            WMS_Package.ID AS PackageID, ISNULL(WMS_Package.PalletNo, '') AS PalletNo, BatchBin.Serial_Batch, BatchBin.GradeID,
-            WMS_PackageLine.Quantity AS SOHQty, CASE WHEN WMS_Package.IsReserved = 1 THEN WMS_PackageLine.Quantity ELSE 0 END AS ReservedQty,
-            BatchBin.UseByDate, BatchBin.MfgDate, BatchBin.LastReceiptDate,
-            ISNULL((SELECT MIN(WMS_ProdWHBatch.ID) FROM WMS_ProdWHBatch WHERE WMS_ProdWHBatch.ProductID = BatchBin.ProductID
-                AND WMS_ProdWHBatch.PrincipalID = BatchBin.PrincipalID AND WMS_ProdWHBatch.WarehouseID = BatchBin.WarehouseID
-                AND WMS_ProdWHBatch.Serial_Batch = BatchBin.Serial_Batch AND WMS_ProdWHBatch.GradeID = BatchBin.GradeID), 0) AS ProdWHBatchID,
-            ISNULL(P_Access.FlagField1, 0) AS BarredFlag, ISNULL(P_Access.NumField1, 0) AS AccessRating, ISNULL(WMS_BinLocation.PickfaceFlag, 0) AS PickfaceFlag,
-            dbo.GetProductShelfLifeDays(BatchBin.ProductID) AS ProductShelfLifeInDays
-        FROM WMS_PackageLine
-        INNER JOIN WMS_Package ON WMS_Package.ID = WMS_PackageLine.PackageID AND WMS_Package.IsDespatched = 0
-        INNER JOIN WMS_ProdWHBatchBin AS BatchBin ON BatchBin.WarehouseID = WMS_Package.WarehouseID AND BatchBin.BinLocationID = WMS_Package.BinLocationID
-            AND BatchBin.ProductID = WMS_PackageLine.ProductID AND BatchBin.Serial_Batch = ISNULL(WMS_PackageLine.SerialBatch, '') AND BatchBin.GradeID = WMS_PackageLine.GradeID
-        LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = BatchBin.BinLocationID
-        LEFT JOIN Param AS P_Access ON P_Access.ID = WMS_BinLocation.AccessRatingID
-        WHERE BatchBin.ProductID = @ProductID AND BatchBin.WarehouseID = @WarehouseID AND (@PrincipalID = -1 OR BatchBin.PrincipalID = @PrincipalID)
-    ) AS Stock
-    WHERE Stock.SOHQty <> 0
-    AND (@SerialBatchID = 0 OR Stock.ProdWHBatchID = @SerialBatchID)
-    AND (@MinShelfLifePerc = 0 OR Stock.UseByDate IS NULL OR Stock.ProductShelfLifeInDays = 0
-         OR CAST(ROUND(DATEDIFF(dd, @PickDate, Stock.UseByDate) * 100.0 / Stock.ProductShelfLifeInDays, 0) AS INT) >= @MinShelfLifePerc)
-)
-GO
 -- Sales orders: prices each line of an order again from its quantity (shipped with @UseShippedQty 1, else ordered), unit price,
 -- discount and tax rate, as clsSalesOrder.CalculateOrderLine does, and sums the lines and extra charges into the order's totals.
 CREATE PROCEDURE [dbo].[PDA_UpdateSalesOrderPriceDetails] @SalesOrderID INT, @UseShippedQty INT = 1
@@ -10619,9 +11393,9 @@ BEGIN
 END
 GO
 -- Sales orders: a despatched order whose destination is one of the company's warehouses (WMS_Warehouse.SenderReceiverID) gets,
--- once, a stock-transfer purchase order into that warehouse (PURCHASE_ORDER_TYPE 3, status Entered) that carries its number,
--- SalesOrderID, instructions and notes, from the selling warehouse and for the customer's principal, with a line for each shipped
--- line at its price; the lines go on order in the receiving warehouse. Credit notes and orders to other destinations get none.
+-- once, an in-transit stock-transfer purchase order into that warehouse (PURCHASE_ORDER_TYPE 10, status Entered) that carries its
+-- number, SalesOrderID, instructions and notes, from the selling warehouse and for the customer's principal, with a line for each
+-- shipped line at its price; the lines are in transit to the receiving warehouse. Credit notes and orders to other destinations get none.
 CREATE PROCEDURE [dbo].[CreateReplenishPurchaseOrder] @SalesOrderID INT
 AS
 BEGIN
@@ -10641,7 +11415,7 @@ BEGIN
     SELECT SalesOrder.OrderNo, SalesOrder.BackOrderNo, @PrincipalID,
         ISNULL((SELECT Seller.SenderReceiverID FROM WMS_Warehouse AS Seller WHERE Seller.ID = SalesOrder.WarehouseID), 0), @WarehouseID,
         GETDATE(), GETDATE(), GETDATE(), GETDATE(), SalesOrder.OrderNo,
-        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_TYPE' AND NumField1 = 3), 0),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_TYPE' AND NumField1 = 10), 0),
         ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0),
         SalesOrder.ID, SalesOrder.Instructions, SalesOrder.Notes, SalesOrder.TotalCartons, SalesOrder.CurrencyID, 1, 1
     FROM SalesOrder
@@ -10663,7 +11437,7 @@ BEGIN
     SET LocalSubTotal = SubTotal, LocalTax = Tax, LocalTotalAmount = TotalAmount
     WHERE ID = @PurchaseOrderID
     UPDATE WMS_ProdWH
-    SET OnOrderQty = OnOrderQty + ISNULL((SELECT SUM(PurchaseOrderLine.SOHQtyOrdered) FROM PurchaseOrderLine
+    SET InTransitQty = InTransitQty + ISNULL((SELECT SUM(PurchaseOrderLine.SOHQtyOrdered) FROM PurchaseOrderLine
                                           WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID AND PurchaseOrderLine.ProductID = WMS_ProdWH.ProductID), 0)
     WHERE WMS_ProdWH.WarehouseID = @WarehouseID AND WMS_ProdWH.PrincipalID = @PrincipalID
     AND WMS_ProdWH.ProductID IN (SELECT ProductID FROM PurchaseOrderLine WHERE PurchaseOrderLine.PurchaseOrderID = @PurchaseOrderID)
@@ -11575,6 +12349,9 @@ CREATE TABLE [ServerCustomerOrderPickShipment] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [CustomerOrderID] INT NOT NULL DEFAULT 0,
     [PackageID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [Qty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Weight] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL
 )
 GO
@@ -11739,6 +12516,545 @@ BEGIN
         CASE WHEN @IsReceiptAll = 1 THEN @QtyReceived ELSE 0 END)
 END
 GO
+-- Server queue, customer orders: before the queue saves an order's pick again, the order's commitment (its lines' stock
+-- quantities, in the warehouse) and its reservations (what its batch details ship, on the bins they point at) come off the stock.
+CREATE PROCEDURE [dbo].[RollbackCustOrder] @CustomerOrderID INT
+AS
+BEGIN
+    UPDATE WMS_ProdWH SET CommittedQty = CommittedQty - Lines.SOHQuantity
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(CustomerOrderLine.SOHQuantity) AS SOHQuantity, CustomerOrderLine.ProductID, CustomerOrder.WarehouseID, CustomerOrder.PrincipalID
+        FROM CustomerOrderLine INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID
+        WHERE CustomerOrder.ID = @CustomerOrderID
+        GROUP BY CustomerOrderLine.ProductID, CustomerOrder.WarehouseID, CustomerOrder.PrincipalID) AS Lines
+    ON Lines.ProductID = WMS_ProdWH.ProductID AND Lines.WarehouseID = WMS_ProdWH.WarehouseID AND Lines.PrincipalID = WMS_ProdWH.PrincipalID
+    UPDATE WMS_ProdWHBatchBin SET ReservedQty = ReservedQty - Details.SOHQuantity
+    FROM WMS_ProdWHBatchBin
+    INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+        WHERE CustomerOrderID = @CustomerOrderID AND ProdWHBatchBinID > 0 GROUP BY ProdWHBatchBinID) AS Details
+    ON Details.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    WHERE WMS_ProdWHBatchBin.BinLocationID <> -99
+END
+GO
+-- Server queue, customer orders: each line's stock quantity becomes the larger of ordered and shipped in stock units (its unit's
+-- ConversionQty), and the order's lines are committed again against the product of the principal in the warehouse.
+CREATE PROCEDURE [dbo].[UpdateCustOrdCommitments] @CustomerOrderID INT
+AS
+BEGIN
+    UPDATE CustomerOrderLine SET SOHQuantity = (CASE WHEN QtyShipped > QtyOrdered THEN QtyShipped ELSE QtyOrdered END)
+        * ISNULL((SELECT NULLIF(ProdAltUOM.ConversionQty, 0) FROM ProdAltUOM WHERE ProdAltUOM.ID = CustomerOrderLine.ProductUOMID), 1)
+    WHERE CustomerOrderID = @CustomerOrderID
+    UPDATE WMS_ProdWH SET CommittedQty = CommittedQty + Lines.SOHQuantity
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(CustomerOrderLine.SOHQuantity) AS SOHQuantity, CustomerOrderLine.ProductID, CustomerOrder.WarehouseID, CustomerOrder.PrincipalID
+        FROM CustomerOrderLine INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID
+        WHERE CustomerOrder.ID = @CustomerOrderID
+        GROUP BY CustomerOrderLine.ProductID, CustomerOrder.WarehouseID, CustomerOrder.PrincipalID) AS Lines
+    ON Lines.ProductID = WMS_ProdWH.ProductID AND Lines.WarehouseID = WMS_ProdWH.WarehouseID AND Lines.PrincipalID = WMS_ProdWH.PrincipalID
+END
+GO
+-- Server queue, customer orders: a scanned batch of an order line (serial or batch, grade, dates and bin, in the line's unit) is
+-- saved as the line's batch detail, on the bin stock it names and in stock units too; an unpicked detail of the same batch and
+-- bin is updated, else a new one is made. The line ships what its batch details ship.
+CREATE PROCEDURE [dbo].[SaveCustOrdBatchLine] @CustomerOrderID INT, @CustomerOrderLineID INT, @SerialBatch NVARCHAR(255), @QtyOrdered DECIMAL(18,6),
+    @QtyShipped DECIMAL(18,6), @QtyPicked DECIMAL(18,6), @PickedFlag INT, @BinLocationID INT, @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME,
+    @PackageID INT, @ScannedFlag INT
+AS
+BEGIN
+    DECLARE @ProductID INT
+    DECLARE @ConversionQty DECIMAL(18,6)
+    DECLARE @ProdWHBatchBinID INT
+    DECLARE @SerialBatchID INT
+    SET @SerialBatch = ISNULL(@SerialBatch, '')
+    SELECT @ProductID = CustomerOrderLine.ProductID, @ConversionQty = ISNULL(NULLIF(ProdAltUOM.ConversionQty, 0), 1)
+    FROM CustomerOrderLine LEFT JOIN ProdAltUOM ON ProdAltUOM.ID = CustomerOrderLine.ProductUOMID
+    WHERE CustomerOrderLine.ID = @CustomerOrderLineID
+    SELECT @ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    FROM WMS_ProdWHBatchBin INNER JOIN CustomerOrder ON CustomerOrder.PrincipalID = WMS_ProdWHBatchBin.PrincipalID AND CustomerOrder.WarehouseID = WMS_ProdWHBatchBin.WarehouseID
+    WHERE CustomerOrder.ID = @CustomerOrderID AND WMS_ProdWHBatchBin.ProductID = @ProductID AND WMS_ProdWHBatchBin.BinLocationID = @BinLocationID
+    AND WMS_ProdWHBatchBin.Serial_Batch = @SerialBatch AND WMS_ProdWHBatchBin.GradeID = @GradeID
+    AND ISNULL(WMS_ProdWHBatchBin.UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(WMS_ProdWHBatchBin.MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    SELECT @SerialBatchID = WMS_ProdWHBatch.ID
+    FROM WMS_ProdWHBatch INNER JOIN CustomerOrder ON CustomerOrder.PrincipalID = WMS_ProdWHBatch.PrincipalID AND CustomerOrder.WarehouseID = WMS_ProdWHBatch.WarehouseID
+    WHERE CustomerOrder.ID = @CustomerOrderID AND WMS_ProdWHBatch.ProductID = @ProductID AND WMS_ProdWHBatch.Serial_Batch = @SerialBatch AND WMS_ProdWHBatch.GradeID = @GradeID
+    AND ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    SET @ProdWHBatchBinID = ISNULL(@ProdWHBatchBinID, 0)
+    SET @SerialBatchID = ISNULL(@SerialBatchID, 0)
+    IF EXISTS (SELECT ID FROM CustomerOrderBatchDetail WHERE CustomerOrderLineID = @CustomerOrderLineID AND QtyShipped = 0 AND QtyPicked = 0
+        AND ProdWHBatchBinID = @ProdWHBatchBinID AND SerialBatch = @SerialBatch AND GradeID = @GradeID
+        AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01'))
+        UPDATE CustomerOrderBatchDetail SET QtyOrdered = @QtyOrdered, SOHQtyOrdered = @QtyOrdered * @ConversionQty, QtyShipped = @QtyShipped,
+            SOHQtyShipped = @QtyShipped * @ConversionQty, QtyPicked = @QtyPicked, PickedFlag = @PickedFlag, PackageID = @PackageID, ScannedFlag = @ScannedFlag,
+            SerialBatchID = @SerialBatchID
+        WHERE CustomerOrderLineID = @CustomerOrderLineID AND QtyShipped = 0 AND QtyPicked = 0
+        AND ProdWHBatchBinID = @ProdWHBatchBinID AND SerialBatch = @SerialBatch AND GradeID = @GradeID
+        AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    ELSE
+        INSERT INTO CustomerOrderBatchDetail (CustomerOrderID, CustomerOrderLineID, ProductID, ProdWHBatchBinID, SerialBatchID, SerialBatch, UseByDate, MfgDate, GradeID,
+            QtyOrdered, QtyPicked, QtyShipped, SOHQtyOrdered, SOHQtyShipped, PackageID, PickedFlag, ScannedFlag)
+        VALUES (@CustomerOrderID, @CustomerOrderLineID, @ProductID, @ProdWHBatchBinID, @SerialBatchID, @SerialBatch, @UseByDate, @MfgDate, @GradeID,
+            @QtyOrdered, @QtyPicked, @QtyShipped, @QtyOrdered * @ConversionQty, @QtyShipped * @ConversionQty, @PackageID, @PickedFlag, @ScannedFlag)
+    UPDATE CustomerOrderLine SET QtyShipped = ISNULL((SELECT SUM(QtyShipped) FROM CustomerOrderBatchDetail WHERE CustomerOrderLineID = @CustomerOrderLineID), 0)
+    WHERE ID = @CustomerOrderLineID
+END
+GO
+-- Server queue, customer orders: the picker took a line's batch (in the line's unit) from another bin (@StockBinLocationID) than the
+-- one the line names (@BinLocationID): the stock moves there first, with a stock movement out of the one bin and into the other.
+CREATE PROCEDURE [dbo].[PickCustOrderkMoveStock] @CustomerOrderLineID INT, @StockBinLocationID INT, @QtyPicked DECIMAL(18,6), @SerialBatch NVARCHAR(255),
+    @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME, @BinLocationID INT, @UserID INT
+AS
+BEGIN
+    DECLARE @CustomerOrderID INT
+    DECLARE @PrincipalID INT
+    DECLARE @WarehouseID INT
+    DECLARE @ProductID INT
+    DECLARE @ProductUOMID INT
+    DECLARE @SOHQty DECIMAL(18,6)
+    SET @SerialBatch = ISNULL(@SerialBatch, '')
+    SELECT @CustomerOrderID = CustomerOrder.ID, @PrincipalID = CustomerOrder.PrincipalID, @WarehouseID = CustomerOrder.WarehouseID,
+        @ProductID = CustomerOrderLine.ProductID, @ProductUOMID = CustomerOrderLine.ProductUOMID, @SOHQty = @QtyPicked * ISNULL(NULLIF(ProdAltUOM.ConversionQty, 0), 1)
+    FROM CustomerOrderLine INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID
+    LEFT JOIN ProdAltUOM ON ProdAltUOM.ID = CustomerOrderLine.ProductUOMID
+    WHERE CustomerOrderLine.ID = @CustomerOrderLineID
+    INSERT INTO WMS_ProdWHBatchBin (PrincipalID, ProductID, WarehouseID, Serial_Batch, GradeID, UseByDate, MfgDate, BinLocationID, Active, SOHQty, ReservedQty)
+    SELECT @PrincipalID, @ProductID, @WarehouseID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, Bins.BinLocationID, 1, 0, 0
+    FROM (SELECT @StockBinLocationID AS BinLocationID UNION SELECT @BinLocationID) AS Bins
+    WHERE NOT EXISTS (SELECT ID FROM WMS_ProdWHBatchBin WHERE PrincipalID = @PrincipalID AND WarehouseID = @WarehouseID AND ProductID = @ProductID
+        AND BinLocationID = Bins.BinLocationID AND Serial_Batch = @SerialBatch AND GradeID = @GradeID
+        AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01'))
+    UPDATE WMS_ProdWHBatchBin SET SOHQty = SOHQty + CASE WHEN BinLocationID = @BinLocationID THEN @SOHQty ELSE -@SOHQty END, LastMovement = GETDATE()
+    WHERE PrincipalID = @PrincipalID AND WarehouseID = @WarehouseID AND ProductID = @ProductID AND BinLocationID IN (@StockBinLocationID, @BinLocationID)
+    AND Serial_Batch = @SerialBatch AND GradeID = @GradeID
+    AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, UserID, IsProcessed)
+    VALUES (@PrincipalID, @ProductID, @WarehouseID, @StockBinLocationID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, -@SOHQty, -@QtyPicked, @ProductUOMID,
+        GETDATE(), GETDATE(), 3, @CustomerOrderID, @UserID, 1)
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, UserID, IsProcessed)
+    VALUES (@PrincipalID, @ProductID, @WarehouseID, @BinLocationID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, @SOHQty, @QtyPicked, @ProductUOMID,
+        GETDATE(), GETDATE(), 3, @CustomerOrderID, @UserID, 1)
+END
+GO
+-- Server queue, customer orders: the order is picked. What its batch details ship goes from their bins to the order's dispatch bin
+-- (a stock pick out of the one and into the other; the details then point at the dispatch bin's stock) and is reserved there, and
+-- the order and its shipping lines are marked picked by the user; with @UpdateCommitments 1 its commitment is updated too.
+CREATE PROCEDURE [dbo].[PickCustOrder] @CustomerOrderID INT, @UserID INT, @UpdateCommitments INT = 0
+AS
+BEGIN
+    DECLARE @DispatchBinID INT
+    SELECT @DispatchBinID = DispatchBinID FROM CustomerOrder WHERE ID = @CustomerOrderID
+    IF @DispatchBinID > 0
+    BEGIN
+        INSERT INTO WMS_ProdWHBatchBin (PrincipalID, ProductID, WarehouseID, Serial_Batch, GradeID, UseByDate, MfgDate, BinLocationID, Active, SOHQty, ReservedQty)
+        SELECT DISTINCT Bin.PrincipalID, Bin.ProductID, Bin.WarehouseID, Bin.Serial_Batch, Bin.GradeID, Bin.UseByDate, Bin.MfgDate, @DispatchBinID, 1, 0, 0
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+        AND NOT EXISTS (SELECT Disp.ID FROM WMS_ProdWHBatchBin AS Disp WHERE Disp.PrincipalID = Bin.PrincipalID AND Disp.WarehouseID = Bin.WarehouseID
+            AND Disp.ProductID = Bin.ProductID AND Disp.BinLocationID = @DispatchBinID AND Disp.Serial_Batch = Bin.Serial_Batch AND Disp.GradeID = Bin.GradeID
+            AND ISNULL(Disp.UseByDate, '1900-01-01') = ISNULL(Bin.UseByDate, '1900-01-01') AND ISNULL(Disp.MfgDate, '1900-01-01') = ISNULL(Bin.MfgDate, '1900-01-01'))
+        INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+            TransactionDate, DocumentDate, TransactionType, ReferenceID, ReferenceDetailLineID, PackageID, UserID, IsProcessed)
+        SELECT Bin.PrincipalID, Bin.ProductID, Bin.WarehouseID, Bin.BinLocationID, Bin.Serial_Batch, Bin.GradeID, Bin.UseByDate, Bin.MfgDate,
+            -CustomerOrderBatchDetail.SOHQtyShipped, -CustomerOrderBatchDetail.QtyShipped, CustomerOrderLine.ProductUOMID, GETDATE(), GETDATE(), 11, @CustomerOrderID,
+            CustomerOrderBatchDetail.CustomerOrderLineID, CustomerOrderBatchDetail.PackageID, @UserID, 1
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        INNER JOIN CustomerOrderLine ON CustomerOrderLine.ID = CustomerOrderBatchDetail.CustomerOrderLineID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+        INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+            TransactionDate, DocumentDate, TransactionType, ReferenceID, ReferenceDetailLineID, PackageID, UserID, IsProcessed)
+        SELECT Bin.PrincipalID, Bin.ProductID, Bin.WarehouseID, @DispatchBinID, Bin.Serial_Batch, Bin.GradeID, Bin.UseByDate, Bin.MfgDate,
+            CustomerOrderBatchDetail.SOHQtyShipped, CustomerOrderBatchDetail.QtyShipped, CustomerOrderLine.ProductUOMID, GETDATE(), GETDATE(), 11, @CustomerOrderID,
+            CustomerOrderBatchDetail.CustomerOrderLineID, CustomerOrderBatchDetail.PackageID, @UserID, 1
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        INNER JOIN CustomerOrderLine ON CustomerOrderLine.ID = CustomerOrderBatchDetail.CustomerOrderLineID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+        UPDATE WMS_ProdWHBatchBin SET SOHQty = WMS_ProdWHBatchBin.SOHQty + Moved.SOHQuantity, LastMovement = GETDATE()
+        FROM WMS_ProdWHBatchBin
+        INNER JOIN (SELECT SUM(CustomerOrderBatchDetail.SOHQtyShipped) AS SOHQuantity, Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID, Bin.Serial_Batch, Bin.GradeID,
+                ISNULL(Bin.UseByDate, '1900-01-01') AS UseByDate, ISNULL(Bin.MfgDate, '1900-01-01') AS MfgDate
+            FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+            WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+            GROUP BY Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID, Bin.Serial_Batch, Bin.GradeID, ISNULL(Bin.UseByDate, '1900-01-01'), ISNULL(Bin.MfgDate, '1900-01-01')) AS Moved
+        ON Moved.PrincipalID = WMS_ProdWHBatchBin.PrincipalID AND Moved.WarehouseID = WMS_ProdWHBatchBin.WarehouseID AND Moved.ProductID = WMS_ProdWHBatchBin.ProductID
+        AND Moved.Serial_Batch = WMS_ProdWHBatchBin.Serial_Batch AND Moved.GradeID = WMS_ProdWHBatchBin.GradeID
+        AND Moved.UseByDate = ISNULL(WMS_ProdWHBatchBin.UseByDate, '1900-01-01') AND Moved.MfgDate = ISNULL(WMS_ProdWHBatchBin.MfgDate, '1900-01-01')
+        WHERE WMS_ProdWHBatchBin.BinLocationID = @DispatchBinID
+        UPDATE WMS_ProdWHBatchBin SET SOHQty = WMS_ProdWHBatchBin.SOHQty - Moved.SOHQuantity, LastMovement = GETDATE()
+        FROM WMS_ProdWHBatchBin
+        INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+            WHERE CustomerOrderID = @CustomerOrderID AND SOHQtyShipped <> 0 GROUP BY ProdWHBatchBinID) AS Moved
+        ON Moved.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+        WHERE WMS_ProdWHBatchBin.BinLocationID <> @DispatchBinID
+        UPDATE CustomerOrderBatchDetail SET ProdWHBatchBinID = Disp.ID
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        INNER JOIN WMS_ProdWHBatchBin AS Disp ON Disp.PrincipalID = Bin.PrincipalID AND Disp.WarehouseID = Bin.WarehouseID AND Disp.ProductID = Bin.ProductID
+            AND Disp.Serial_Batch = Bin.Serial_Batch AND Disp.GradeID = Bin.GradeID
+            AND ISNULL(Disp.UseByDate, '1900-01-01') = ISNULL(Bin.UseByDate, '1900-01-01') AND ISNULL(Disp.MfgDate, '1900-01-01') = ISNULL(Bin.MfgDate, '1900-01-01')
+            AND Disp.BinLocationID = @DispatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+    END
+    UPDATE WMS_ProdWHBatchBin SET ReservedQty = ReservedQty + Details.SOHQuantity
+    FROM WMS_ProdWHBatchBin
+    INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+        WHERE CustomerOrderID = @CustomerOrderID AND ProdWHBatchBinID > 0 GROUP BY ProdWHBatchBinID) AS Details
+    ON Details.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    WHERE WMS_ProdWHBatchBin.BinLocationID <> -99
+    UPDATE CustomerOrderLine SET PickedByUserID = @UserID WHERE CustomerOrderID = @CustomerOrderID AND QtyShipped <> 0
+    UPDATE CustomerOrder SET PickedByUserID = @UserID, WasPicked = 1, LastUserID = @UserID, LastUpdated = GETDATE() WHERE ID = @CustomerOrderID
+    IF @UpdateCommitments = 1
+        EXEC dbo.UpdateCustOrdCommitments @CustomerOrderID
+END
+GO
+-- Server queue, customer orders: the order is despatched. With @WasPicked 1 its batch details first point at the stock in the
+-- order's dispatch bin, where picking put it. Unless @AllowOverDespatch is 1, a bin without the stock refuses the despatch. The
+-- commitment and reservations are released, what the details ship leaves the stock (a stock despatch out of each bin, and the
+-- bin, warehouse and batch stock on hand), and the order goes to Delivered when it requires delivery, else to Despatched.
+CREATE PROCEDURE [dbo].[DespatchCustOrder] @CustomerOrderID INT, @UserID INT, @WasPicked INT = 1, @AllowOverDespatch INT = 0
+AS
+BEGIN
+    DECLARE @DispatchBinID INT
+    SELECT @DispatchBinID = DispatchBinID FROM CustomerOrder WHERE ID = @CustomerOrderID
+    IF @WasPicked = 1 AND @DispatchBinID > 0
+        UPDATE CustomerOrderBatchDetail SET ProdWHBatchBinID = Disp.ID
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        INNER JOIN WMS_ProdWHBatchBin AS Disp ON Disp.PrincipalID = Bin.PrincipalID AND Disp.WarehouseID = Bin.WarehouseID AND Disp.ProductID = Bin.ProductID
+            AND Disp.Serial_Batch = Bin.Serial_Batch AND Disp.GradeID = Bin.GradeID
+            AND ISNULL(Disp.UseByDate, '1900-01-01') = ISNULL(Bin.UseByDate, '1900-01-01') AND ISNULL(Disp.MfgDate, '1900-01-01') = ISNULL(Bin.MfgDate, '1900-01-01')
+            AND Disp.BinLocationID = @DispatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0 AND Bin.BinLocationID <> @DispatchBinID
+    IF @AllowOverDespatch = 0 AND EXISTS (SELECT WMS_ProdWHBatchBin.ID FROM WMS_ProdWHBatchBin
+        INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+            WHERE CustomerOrderID = @CustomerOrderID GROUP BY ProdWHBatchBinID) AS Shipped ON Shipped.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+        WHERE WMS_ProdWHBatchBin.SOHQty < Shipped.SOHQuantity)
+    BEGIN
+        RAISERROR ('The order cannot be despatched: a bin does not hold the stock it ships.', 16, 1)
+        RETURN
+    END
+    EXEC dbo.RollbackCustOrder @CustomerOrderID
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, ReferenceDetailLineID, PackageID, UserID, IsProcessed)
+    SELECT Bin.PrincipalID, Bin.ProductID, Bin.WarehouseID, Bin.BinLocationID, Bin.Serial_Batch, Bin.GradeID, Bin.UseByDate, Bin.MfgDate,
+        -CustomerOrderBatchDetail.SOHQtyShipped, -CustomerOrderBatchDetail.QtyShipped, CustomerOrderLine.ProductUOMID, GETDATE(), GETDATE(), 2, @CustomerOrderID,
+        CustomerOrderBatchDetail.CustomerOrderLineID, CustomerOrderBatchDetail.PackageID, @UserID, 1
+    FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+    INNER JOIN CustomerOrderLine ON CustomerOrderLine.ID = CustomerOrderBatchDetail.CustomerOrderLineID
+    WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID AND CustomerOrderBatchDetail.SOHQtyShipped <> 0
+    UPDATE WMS_ProdWHBatchBin SET SOHQty = WMS_ProdWHBatchBin.SOHQty - Shipped.SOHQuantity, LastMovement = GETDATE()
+    FROM WMS_ProdWHBatchBin
+    INNER JOIN (SELECT SUM(SOHQtyShipped) AS SOHQuantity, ProdWHBatchBinID FROM CustomerOrderBatchDetail
+        WHERE CustomerOrderID = @CustomerOrderID GROUP BY ProdWHBatchBinID) AS Shipped ON Shipped.ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    UPDATE WMS_ProdWH SET SOHQty = WMS_ProdWH.SOHQty - Shipped.SOHQuantity, DateLastMovement = GETDATE()
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(CustomerOrderBatchDetail.SOHQtyShipped) AS SOHQuantity, Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID
+        GROUP BY Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID) AS Shipped
+    ON Shipped.PrincipalID = WMS_ProdWH.PrincipalID AND Shipped.WarehouseID = WMS_ProdWH.WarehouseID AND Shipped.ProductID = WMS_ProdWH.ProductID
+    UPDATE WMS_ProdWHBatch SET SOHQty = WMS_ProdWHBatch.SOHQty - Shipped.SOHQuantity
+    FROM WMS_ProdWHBatch
+    INNER JOIN (SELECT SUM(CustomerOrderBatchDetail.SOHQtyShipped) AS SOHQuantity, Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID, Bin.Serial_Batch, Bin.GradeID,
+            ISNULL(Bin.UseByDate, '1900-01-01') AS UseByDate, ISNULL(Bin.MfgDate, '1900-01-01') AS MfgDate
+        FROM CustomerOrderBatchDetail INNER JOIN WMS_ProdWHBatchBin AS Bin ON Bin.ID = CustomerOrderBatchDetail.ProdWHBatchBinID
+        WHERE CustomerOrderBatchDetail.CustomerOrderID = @CustomerOrderID
+        GROUP BY Bin.PrincipalID, Bin.WarehouseID, Bin.ProductID, Bin.Serial_Batch, Bin.GradeID, ISNULL(Bin.UseByDate, '1900-01-01'), ISNULL(Bin.MfgDate, '1900-01-01')) AS Shipped
+    ON Shipped.PrincipalID = WMS_ProdWHBatch.PrincipalID AND Shipped.WarehouseID = WMS_ProdWHBatch.WarehouseID AND Shipped.ProductID = WMS_ProdWHBatch.ProductID
+    AND Shipped.Serial_Batch = WMS_ProdWHBatch.Serial_Batch AND Shipped.GradeID = WMS_ProdWHBatch.GradeID
+    AND Shipped.UseByDate = ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') AND Shipped.MfgDate = ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01')
+    UPDATE CustomerOrder SET OperationalStatusID = ISNULL((SELECT MIN(Param.ID) FROM Param WHERE Param.Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS'
+            AND Param.NumField1 = CASE WHEN CustomerOrder.DeliveryRequired = 1 THEN 7 ELSE 6 END), CustomerOrder.OperationalStatusID),
+        DespatchDate = GETDATE(), LastUserID = @UserID, LastUpdated = GETDATE()
+    WHERE ID = @CustomerOrderID
+END
+GO
+-- Server queue, bulk pick slips: each order on the slip that is not cancelled is rolled back (dbo.RollbackCustOrder).
+CREATE PROCEDURE [dbo].[RollbackCustOrderBulkSlip] @BulkPickSlipID INT
+AS
+BEGIN
+    DECLARE @CustomerOrderID INT
+    DECLARE csrOrders CURSOR LOCAL FOR
+        SELECT ID FROM CustomerOrder WHERE BulkPickSlipID = @BulkPickSlipID
+        AND OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+    OPEN csrOrders
+    FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    WHILE @@FETCH_STATUS = 0
+    BEGIN
+        EXEC dbo.RollbackCustOrder @CustomerOrderID
+        FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    END
+    CLOSE csrOrders
+    DEALLOCATE csrOrders
+END
+GO
+-- Server queue, bulk pick slips: the commitment of each order on the slip that is not cancelled is updated (dbo.UpdateCustOrdCommitments).
+CREATE PROCEDURE [dbo].[UpdateBulkCustOrdCommitments] @BulkPickSlipID INT
+AS
+BEGIN
+    DECLARE @CustomerOrderID INT
+    DECLARE csrOrders CURSOR LOCAL FOR
+        SELECT ID FROM CustomerOrder WHERE BulkPickSlipID = @BulkPickSlipID
+        AND OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+    OPEN csrOrders
+    FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    WHILE @@FETCH_STATUS = 0
+    BEGIN
+        EXEC dbo.UpdateCustOrdCommitments @CustomerOrderID
+        FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    END
+    CLOSE csrOrders
+    DEALLOCATE csrOrders
+END
+GO
+-- Server queue, bulk pick slips: each order on the slip that is not cancelled is picked (dbo.PickCustOrder), and the slip is
+-- picked by the user and released.
+CREATE PROCEDURE [dbo].[PickBulkCustOrder] @BulkPickSlipID INT, @UserID INT
+AS
+BEGIN
+    DECLARE @CustomerOrderID INT
+    DECLARE csrOrders CURSOR LOCAL FOR
+        SELECT ID FROM CustomerOrder WHERE BulkPickSlipID = @BulkPickSlipID
+        AND OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+    OPEN csrOrders
+    FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    WHILE @@FETCH_STATUS = 0
+    BEGIN
+        EXEC dbo.PickCustOrder @CustomerOrderID, @UserID, 0
+        FETCH NEXT FROM csrOrders INTO @CustomerOrderID
+    END
+    CLOSE csrOrders
+    DEALLOCATE csrOrders
+    UPDATE CustomerOrderBulkSlip SET StatusID = ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 5), StatusID),
+        AssignedToID = 0, LastUserID = @UserID, LastUpdated = GETDATE()
+    WHERE ID = @BulkPickSlipID
+END
+GO
+-- Server queue, bulk pick slips: a scanned batch of a product (in the unit @ProductUOMID, from a bin) is shared out over the lines
+-- of that product on the slip's orders that are not cancelled (for one destination when @DestinationID is set), first order and
+-- line first, each taking what it still lacks in stock units and the last one the rest; each share is a batch detail of its line
+-- on the bin stock scanned, and the line ships it (a line no longer backordered lacks nothing further).
+CREATE PROCEDURE [dbo].[SaveCustOrdBulkPickBatchLine] @BulkPickSlipID INT, @QtyShipped DECIMAL(18,6), @QtyPicked DECIMAL(18,6), @PickedFlag INT,
+    @BinLocationID INT, @ProductID INT, @ProductUOMID INT, @SerialBatch NVARCHAR(255), @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME,
+    @PackageID INT, @DestinationID INT
+AS
+BEGIN
+    DECLARE @ConversionQty DECIMAL(18,6)
+    DECLARE @SOHShipped DECIMAL(18,6)
+    DECLARE @SOHPicked DECIMAL(18,6)
+    DECLARE @ProdWHBatchBinID INT
+    DECLARE @SerialBatchID INT
+    DECLARE @LineID INT
+    DECLARE @OrderID INT
+    DECLARE @LineConversionQty DECIMAL(18,6)
+    DECLARE @SOHLacking DECIMAL(18,6)
+    DECLARE @IsLast INT
+    DECLARE @ShareShipped DECIMAL(18,6)
+    DECLARE @SharePicked DECIMAL(18,6)
+    SET @SerialBatch = ISNULL(@SerialBatch, '')
+    SELECT @ConversionQty = NULLIF(ConversionQty, 0) FROM ProdAltUOM WHERE ID = @ProductUOMID
+    SET @ConversionQty = ISNULL(@ConversionQty, 1)
+    SET @SOHShipped = @QtyShipped * @ConversionQty
+    SET @SOHPicked = @QtyPicked * @ConversionQty
+    SELECT @ProdWHBatchBinID = WMS_ProdWHBatchBin.ID
+    FROM WMS_ProdWHBatchBin INNER JOIN CustomerOrderBulkSlip ON CustomerOrderBulkSlip.PrincipalID = WMS_ProdWHBatchBin.PrincipalID
+        AND CustomerOrderBulkSlip.WarehouseID = WMS_ProdWHBatchBin.WarehouseID
+    WHERE CustomerOrderBulkSlip.ID = @BulkPickSlipID AND WMS_ProdWHBatchBin.ProductID = @ProductID AND WMS_ProdWHBatchBin.BinLocationID = @BinLocationID
+    AND WMS_ProdWHBatchBin.Serial_Batch = @SerialBatch AND WMS_ProdWHBatchBin.GradeID = @GradeID
+    AND ISNULL(WMS_ProdWHBatchBin.UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(WMS_ProdWHBatchBin.MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    SELECT @SerialBatchID = WMS_ProdWHBatch.ID
+    FROM WMS_ProdWHBatch INNER JOIN CustomerOrderBulkSlip ON CustomerOrderBulkSlip.PrincipalID = WMS_ProdWHBatch.PrincipalID
+        AND CustomerOrderBulkSlip.WarehouseID = WMS_ProdWHBatch.WarehouseID
+    WHERE CustomerOrderBulkSlip.ID = @BulkPickSlipID AND WMS_ProdWHBatch.ProductID = @ProductID AND WMS_ProdWHBatch.Serial_Batch = @SerialBatch
+    AND WMS_ProdWHBatch.GradeID = @GradeID
+    AND ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    SET @ProdWHBatchBinID = ISNULL(@ProdWHBatchBinID, 0)
+    SET @SerialBatchID = ISNULL(@SerialBatchID, 0)
+    DECLARE csrLines CURSOR LOCAL FOR
+        SELECT CustomerOrderLine.ID, CustomerOrderLine.CustomerOrderID, ISNULL(NULLIF(ProdAltUOM.ConversionQty, 0), 1),
+            (CustomerOrderLine.QtyOrdered - CustomerOrderLine.QtyShipped) * ISNULL(NULLIF(ProdAltUOM.ConversionQty, 0), 1),
+            CASE WHEN EXISTS (SELECT LaterLine.ID FROM CustomerOrderLine AS LaterLine INNER JOIN CustomerOrder AS LaterOrder ON LaterOrder.ID = LaterLine.CustomerOrderID
+                WHERE LaterOrder.BulkPickSlipID = @BulkPickSlipID AND LaterLine.ProductID = @ProductID
+                AND (@DestinationID = 0 OR LaterOrder.DestinationID = @DestinationID)
+                AND LaterOrder.OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+                AND (LaterOrder.ID > CustomerOrder.ID OR (LaterOrder.ID = CustomerOrder.ID AND LaterLine.ID > CustomerOrderLine.ID))) THEN 0 ELSE 1 END
+        FROM CustomerOrderLine INNER JOIN CustomerOrder ON CustomerOrder.ID = CustomerOrderLine.CustomerOrderID
+        LEFT JOIN ProdAltUOM ON ProdAltUOM.ID = CustomerOrderLine.ProductUOMID
+        WHERE CustomerOrder.BulkPickSlipID = @BulkPickSlipID AND CustomerOrderLine.ProductID = @ProductID
+        AND (@DestinationID = 0 OR CustomerOrder.DestinationID = @DestinationID)
+        AND CustomerOrder.OperationalStatusID NOT IN (SELECT ID FROM Param WHERE Param = 'CUSTOMER_ORDER_PHYSICAL_STATUS' AND NumField1 = 8)
+        ORDER BY CustomerOrder.ID, CustomerOrderLine.ID
+    OPEN csrLines
+    FETCH NEXT FROM csrLines INTO @LineID, @OrderID, @LineConversionQty, @SOHLacking, @IsLast
+    WHILE @@FETCH_STATUS = 0
+    BEGIN
+        IF @SOHLacking < 0 SET @SOHLacking = 0
+        SET @ShareShipped = CASE WHEN @IsLast = 1 OR @SOHShipped < @SOHLacking THEN @SOHShipped ELSE @SOHLacking END
+        SET @SharePicked = CASE WHEN @IsLast = 1 OR @SOHPicked < @SOHLacking THEN @SOHPicked ELSE @SOHLacking END
+        IF @ShareShipped <> 0 OR @SharePicked <> 0
+        BEGIN
+            INSERT INTO CustomerOrderBatchDetail (CustomerOrderID, CustomerOrderLineID, ProductID, ProdWHBatchBinID, SerialBatchID, SerialBatch, UseByDate, MfgDate, GradeID,
+                QtyOrdered, QtyPicked, QtyShipped, SOHQtyOrdered, SOHQtyShipped, PackageID, PickedFlag, ScannedFlag)
+            VALUES (@OrderID, @LineID, @ProductID, @ProdWHBatchBinID, @SerialBatchID, @SerialBatch, @UseByDate, @MfgDate, @GradeID,
+                0, @SharePicked / @LineConversionQty, @ShareShipped / @LineConversionQty, 0, @ShareShipped, @PackageID, @PickedFlag, 1)
+            UPDATE CustomerOrderLine SET QtyShipped = QtyShipped + @ShareShipped / @LineConversionQty,
+                BackOrderQty = CASE WHEN BackOrderQty = 0 OR QtyOrdered - QtyShipped - @ShareShipped / @LineConversionQty < 0 THEN 0
+                    ELSE QtyOrdered - QtyShipped - @ShareShipped / @LineConversionQty END
+            WHERE ID = @LineID
+        END
+        SET @SOHShipped = @SOHShipped - @ShareShipped
+        SET @SOHPicked = @SOHPicked - @SharePicked
+        FETCH NEXT FROM csrLines INTO @LineID, @OrderID, @LineConversionQty, @SOHLacking, @IsLast
+    END
+    CLOSE csrLines
+    DEALLOCATE csrLines
+END
+GO
+-- Server queue, bulk pick slips: a scanned batch of a product (in the unit @ProductUOMID) was taken from another bin
+-- (@StockBinLocationID) than the one the slip names (@BinLocationID): the stock moves there first, with a stock movement out of
+-- the one bin and into the other, in the slip's principal and warehouse.
+CREATE PROCEDURE [dbo].[PickCustOrderBulkSlipkMoveStock] @BulkPickSlipID INT, @QtyPicked DECIMAL(18,6), @BinLocationID INT, @ProductID INT, @ProductUOMID INT,
+    @SerialBatch NVARCHAR(255), @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME, @DestinationID INT, @StockBinLocationID INT, @UserID INT
+AS
+BEGIN
+    DECLARE @PrincipalID INT
+    DECLARE @WarehouseID INT
+    DECLARE @SOHQty DECIMAL(18,6)
+    SET @SerialBatch = ISNULL(@SerialBatch, '')
+    SELECT @PrincipalID = PrincipalID, @WarehouseID = WarehouseID FROM CustomerOrderBulkSlip WHERE ID = @BulkPickSlipID
+    SELECT @SOHQty = NULLIF(ConversionQty, 0) FROM ProdAltUOM WHERE ID = @ProductUOMID
+    SET @SOHQty = @QtyPicked * ISNULL(@SOHQty, 1)
+    INSERT INTO WMS_ProdWHBatchBin (PrincipalID, ProductID, WarehouseID, Serial_Batch, GradeID, UseByDate, MfgDate, BinLocationID, Active, SOHQty, ReservedQty)
+    SELECT @PrincipalID, @ProductID, @WarehouseID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, Bins.BinLocationID, 1, 0, 0
+    FROM (SELECT @StockBinLocationID AS BinLocationID UNION SELECT @BinLocationID) AS Bins
+    WHERE NOT EXISTS (SELECT ID FROM WMS_ProdWHBatchBin WHERE PrincipalID = @PrincipalID AND WarehouseID = @WarehouseID AND ProductID = @ProductID
+        AND BinLocationID = Bins.BinLocationID AND Serial_Batch = @SerialBatch AND GradeID = @GradeID
+        AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01'))
+    UPDATE WMS_ProdWHBatchBin SET SOHQty = SOHQty + CASE WHEN BinLocationID = @BinLocationID THEN @SOHQty ELSE -@SOHQty END, LastMovement = GETDATE()
+    WHERE PrincipalID = @PrincipalID AND WarehouseID = @WarehouseID AND ProductID = @ProductID AND BinLocationID IN (@StockBinLocationID, @BinLocationID)
+    AND Serial_Batch = @SerialBatch AND GradeID = @GradeID
+    AND ISNULL(UseByDate, '1900-01-01') = ISNULL(@UseByDate, '1900-01-01') AND ISNULL(MfgDate, '1900-01-01') = ISNULL(@MfgDate, '1900-01-01')
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, UserID, IsProcessed)
+    VALUES (@PrincipalID, @ProductID, @WarehouseID, @StockBinLocationID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, -@SOHQty, -@QtyPicked, @ProductUOMID,
+        GETDATE(), GETDATE(), 3, @BulkPickSlipID, @UserID, 1)
+    INSERT INTO WMS_StockTransaction (PrincipalID, ProductID, WarehouseID, BinLocationID, Serial_Batch, GradeID, UseByDate, MfgDate, Qty, TransactionQty, UOMID,
+        TransactionDate, DocumentDate, TransactionType, ReferenceID, UserID, IsProcessed)
+    VALUES (@PrincipalID, @ProductID, @WarehouseID, @BinLocationID, @SerialBatch, @GradeID, @UseByDate, @MfgDate, @SOHQty, @QtyPicked, @ProductUOMID,
+        GETDATE(), GETDATE(), 3, @BulkPickSlipID, @UserID, 1)
+END
+GO
+-- Server queue, bulk pick slips: a cross-dock freight item of the slip's manifest (a consignment's item line, no warehouse stock)
+-- scanned as picked takes the scan's time.
+CREATE PROCEDURE [dbo].[SaveCustOrdCrossDockPick] @BulkPickSlipID INT, @CNItemLineID INT, @PickedFlag INT
+AS
+BEGIN
+    UPDATE TMS_CNItemLine SET LastScanDate = GETDATE()
+    WHERE ID = @CNItemLineID AND @PickedFlag = 1
+    AND ID IN (SELECT TMS_ManifestLine.CNItemLineID FROM TMS_ManifestLine INNER JOIN CustomerOrderBulkSlip ON CustomerOrderBulkSlip.ManifestID = TMS_ManifestLine.ManifestID
+        WHERE CustomerOrderBulkSlip.ID = @BulkPickSlipID)
+END
+GO
+-- Server queue, stock orders: a stock order made on a handheld, from its principal, warehouse, reference and user; status
+-- Entered, its lines follow from the queue.
+CREATE PROCEDURE [dbo].[InsertStockOrder] @PrincipalID INT, @WarehouseID INT, @Reference NVARCHAR(255), @UserID INT
+AS
+BEGIN
+    INSERT INTO StockOrder (PrincipalID, WarehouseID, Reference, EnteredByID, LastUserID, OrderDate, DateEntered, LastUpdated, StatusID)
+    VALUES (@PrincipalID, @WarehouseID, ISNULL(@Reference, ''), @UserID, @UserID, GETDATE(), GETDATE(), GETDATE(),
+        ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 1), 0))
+END
+GO
+-- Server queue, stock orders: before the queue saves a receipt again, what the order has on order comes off the warehouse stock
+-- (its lines) and its batches (its batch details), unless the order is in Exception, and its lines have received nothing.
+CREATE PROCEDURE [dbo].[RollbackStockOrder] @StockOrderID INT
+AS
+BEGIN
+    UPDATE WMS_ProdWH SET OnOrderQty = WMS_ProdWH.OnOrderQty - Lines.SOHQtyOrdered
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(StockOrderLine.SOHQtyOrdered) AS SOHQtyOrdered, StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID
+        FROM StockOrderLine INNER JOIN StockOrder ON StockOrder.ID = StockOrderLine.StockOrderID
+        WHERE StockOrder.ID = @StockOrderID
+        AND StockOrder.StatusID NOT IN (SELECT ID FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 5)
+        GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID) AS Lines
+    ON Lines.PrincipalID = WMS_ProdWH.PrincipalID AND Lines.WarehouseID = WMS_ProdWH.WarehouseID AND Lines.ProductID = WMS_ProdWH.ProductID
+    UPDATE WMS_ProdWHBatch SET OnOrderQty = WMS_ProdWHBatch.OnOrderQty - Batches.SOHQtyOrdered
+    FROM WMS_ProdWHBatch
+    INNER JOIN (SELECT SUM(StockOrderBatchDetail.SOHQtyOrdered) AS SOHQtyOrdered, StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID,
+            StockOrderBatchDetail.SerialBatch, StockOrderBatchDetail.GradeID, ISNULL(StockOrderBatchDetail.UseByDate, '1900-01-01') AS UseByDate,
+            ISNULL(StockOrderBatchDetail.MfgDate, '1900-01-01') AS MfgDate
+        FROM StockOrderBatchDetail INNER JOIN StockOrderLine ON StockOrderLine.ID = StockOrderBatchDetail.StockOrderLineID
+        INNER JOIN StockOrder ON StockOrder.ID = StockOrderLine.StockOrderID
+        WHERE StockOrder.ID = @StockOrderID
+        AND StockOrder.StatusID NOT IN (SELECT ID FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 5)
+        GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID, StockOrderBatchDetail.SerialBatch, StockOrderBatchDetail.GradeID,
+            ISNULL(StockOrderBatchDetail.UseByDate, '1900-01-01'), ISNULL(StockOrderBatchDetail.MfgDate, '1900-01-01')) AS Batches
+    ON Batches.PrincipalID = WMS_ProdWHBatch.PrincipalID AND Batches.WarehouseID = WMS_ProdWHBatch.WarehouseID AND Batches.ProductID = WMS_ProdWHBatch.ProductID
+    AND Batches.SerialBatch = WMS_ProdWHBatch.Serial_Batch AND Batches.GradeID = WMS_ProdWHBatch.GradeID
+    AND Batches.UseByDate = ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') AND Batches.MfgDate = ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01')
+    UPDATE StockOrderLine SET QtyReceived = 0, SOHQtyReceived = 0 WHERE StockOrderID = @StockOrderID
+END
+GO
+-- Server queue, stock orders: the mirror of dbo.RollbackStockOrder's first part: what the order's lines and batch details order
+-- goes back on order, unless the order is in Exception.
+CREATE PROCEDURE [dbo].[ReApplyStockOrderOnOrder] @StockOrderID INT
+AS
+BEGIN
+    UPDATE WMS_ProdWH SET OnOrderQty = WMS_ProdWH.OnOrderQty + Lines.SOHQtyOrdered
+    FROM WMS_ProdWH
+    INNER JOIN (SELECT SUM(StockOrderLine.SOHQtyOrdered) AS SOHQtyOrdered, StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID
+        FROM StockOrderLine INNER JOIN StockOrder ON StockOrder.ID = StockOrderLine.StockOrderID
+        WHERE StockOrder.ID = @StockOrderID
+        AND StockOrder.StatusID NOT IN (SELECT ID FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 5)
+        GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID) AS Lines
+    ON Lines.PrincipalID = WMS_ProdWH.PrincipalID AND Lines.WarehouseID = WMS_ProdWH.WarehouseID AND Lines.ProductID = WMS_ProdWH.ProductID
+    UPDATE WMS_ProdWHBatch SET OnOrderQty = WMS_ProdWHBatch.OnOrderQty + Batches.SOHQtyOrdered
+    FROM WMS_ProdWHBatch
+    INNER JOIN (SELECT SUM(StockOrderBatchDetail.SOHQtyOrdered) AS SOHQtyOrdered, StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID,
+            StockOrderBatchDetail.SerialBatch, StockOrderBatchDetail.GradeID, ISNULL(StockOrderBatchDetail.UseByDate, '1900-01-01') AS UseByDate,
+            ISNULL(StockOrderBatchDetail.MfgDate, '1900-01-01') AS MfgDate
+        FROM StockOrderBatchDetail INNER JOIN StockOrderLine ON StockOrderLine.ID = StockOrderBatchDetail.StockOrderLineID
+        INNER JOIN StockOrder ON StockOrder.ID = StockOrderLine.StockOrderID
+        WHERE StockOrder.ID = @StockOrderID
+        AND StockOrder.StatusID NOT IN (SELECT ID FROM Param WHERE Param = 'STOCK_ORDER_STATUS' AND NumField1 = 5)
+        GROUP BY StockOrder.PrincipalID, StockOrder.WarehouseID, StockOrderLine.ProductID, StockOrderBatchDetail.SerialBatch, StockOrderBatchDetail.GradeID,
+            ISNULL(StockOrderBatchDetail.UseByDate, '1900-01-01'), ISNULL(StockOrderBatchDetail.MfgDate, '1900-01-01')) AS Batches
+    ON Batches.PrincipalID = WMS_ProdWHBatch.PrincipalID AND Batches.WarehouseID = WMS_ProdWHBatch.WarehouseID AND Batches.ProductID = WMS_ProdWHBatch.ProductID
+    AND Batches.SerialBatch = WMS_ProdWHBatch.Serial_Batch AND Batches.GradeID = WMS_ProdWHBatch.GradeID
+    AND Batches.UseByDate = ISNULL(WMS_ProdWHBatch.UseByDate, '1900-01-01') AND Batches.MfgDate = ISNULL(WMS_ProdWHBatch.MfgDate, '1900-01-01')
+END
+GO
+-- Server queue, stock orders: a scanned bin line of a stock order's receipt. With @StockOrderLineID 0 the product gets a new line on
+-- the order (in the unit @UOMID, a ProdAltUOM or its UOM, ordered @QtyOrdered). The batch detail keeps the serial or batch,
+-- grade, dates, bin, scan flag and what was ordered; what was received is held as scanned (PDAQtyReceived) when the whole receipt
+-- is rolled back to Entered (@IsReceiptAll 1), else it is received on the detail and its line, in stock units too.
+CREATE PROCEDURE [dbo].[SaveStockorderBinLine] @StockOrderID INT, @StockOrderLineID INT, @ProductID INT, @SerialBatch NVARCHAR(255),
+    @QtyReceived DECIMAL(18,6), @UOMID INT, @GradeID INT, @UseByDate DATETIME, @MfgDate DATETIME, @BinLocationID INT, @ScannedFlag INT,
+    @IsReceiptAll INT, @QtyOrdered DECIMAL(18,6)
+AS
+BEGIN
+    DECLARE @LineID INT
+    DECLARE @ProductUOMID INT
+    DECLARE @ConversionQty DECIMAL(18,6)
+    DECLARE @Received DECIMAL(18,6)
+    SET @LineID = @StockOrderLineID
+    SELECT @ProductUOMID = ID, @ConversionQty = ConversionQty FROM ProdAltUOM WHERE ProductID = @ProductID AND (UOMID = @UOMID OR ID = @UOMID)
+    IF @ProductUOMID IS NULL SET @ProductUOMID = @UOMID
+    IF @ConversionQty IS NULL OR @ConversionQty = 0 SET @ConversionQty = 1
+    SET @Received = CASE WHEN @IsReceiptAll = 1 THEN 0 ELSE @QtyReceived END
+    IF @LineID <= 0
+    BEGIN
+        INSERT INTO StockOrderLine (StockOrderID, ProductID, ProductUOMID, QtyOrdered, SOHQtyOrdered, OriginalDate, LineNumber)
+        VALUES (@StockOrderID, @ProductID, @ProductUOMID, @QtyOrdered, @QtyOrdered * @ConversionQty, GETDATE(),
+            CAST(ISNULL((SELECT COUNT(ID) FROM StockOrderLine WHERE StockOrderID = @StockOrderID), 0) + 1 AS NVARCHAR(50)))
+        SET @LineID = @@IDENTITY
+    END
+    UPDATE StockOrderLine SET QtyReceived = QtyReceived + @Received, SOHQtyReceived = SOHQtyReceived + @Received * @ConversionQty
+    WHERE ID = @LineID
+    INSERT INTO StockOrderBatchDetail (StockOrderID, StockOrderLineID, SerialBatch, UseByDate, MfgDate, GradeID, BinLocationID, ScannedFlag,
+        QtyOrdered, SOHQtyOrdered, QtyReceived, SOHQtyReceived, PDAQtyReceived)
+    VALUES (@StockOrderID, @LineID, ISNULL(@SerialBatch, ''), @UseByDate, @MfgDate, @GradeID, @BinLocationID, @ScannedFlag,
+        @QtyOrdered, @QtyOrdered * @ConversionQty, @Received, @Received * @ConversionQty, CASE WHEN @IsReceiptAll = 1 THEN @QtyReceived ELSE 0 END)
+END
+GO
 -- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'ENT', 'Entered', 1)
 GO
@@ -11758,14 +13074,15 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCH
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_LINE_STATUS', 'CAN', 'Cancelled', 5)
 GO
--- The purchase order types that the code knows by number (NumField1 holds ePurchaseOrderType).
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'SUNDRY', 'Sundry order', 1)
+-- The purchase order types that the code knows by number (NumField1 and Value hold ePurchaseOrderType: the in-transit stock
+-- transfer is 10, which the order lines look up by Value).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_TYPE', 'SUNDRY', 'Sundry order', 1, '1')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'INDENT', 'Indent', 2)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_TYPE', 'INDENT', 'Indent', 2, '2')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'TRANSFER', 'Stock transfer', 3)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_TYPE', 'TRANSFER', 'Stock transfer', 10, '10')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('PURCHASE_ORDER_TYPE', 'CONSIGN', 'Consignment', 4, '4')
 GO
 -- Stored statements of purchase orders: an order's lines (the caller appends ORDER BY Order_By), its batches and its extra charges.
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product].[ShortDescription], '''') AS [ProductShortDesc], '''' AS [ManufactJobCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
@@ -11945,9 +13262,10 @@ CREATE TABLE [DataMapDesignLayout] (
     [Value] NVARCHAR(255) NULL
 )
 GO
--- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name.
+-- Dangerous goods UN numbers (clsDangerousGoodsUNID) with their class and proper shipping name; a row's ID is its
+-- UN number, which the insert writes.
 CREATE TABLE [DG_UNIDInfo] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ID] INT NOT NULL PRIMARY KEY,
     [UNIDText] NVARCHAR(MAX) NULL,
     [DGClassID] INT NOT NULL DEFAULT 0,
     [DGClassText] NVARCHAR(MAX) NULL,
@@ -12769,5 +14087,181 @@ BEGIN
     SELECT @EmailLogHeaderID = [HeaderID] FROM [EmailLogLines] WHERE [ID] = @EmailLogLineID
     EXEC [dbo].[UpdateEmailLogHeaderStatus] @EmailLogHeaderID
 END
+GO
+-- Client preferences' saved defaults (frmClientPrefValuesListing runs it as it opens): a default taken from a
+-- parameter list (the CLIENT_PREFERENCES_FIELDS row's TextField1, no reference table in NumField2) gets that
+-- parameter's code and description again; one whose parameter is gone keeps its ID with no code, which the
+-- listing's "invalid entries only" shows.
+CREATE PROCEDURE [dbo].[PopulateClientPrefDefaultDesc]
+AS
+BEGIN
+    UPDATE [ClientPreferences]
+    SET [DefaultCode] = (SELECT [D].[Code] FROM [Param] [D] INNER JOIN [Param] [F] ON [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName]
+                         WHERE [D].[ID] = [ClientPreferences].[DefaultID] AND [D].[Param] = [F].[TextField1]),
+        [DefaultDesc] = (SELECT [D].[Description] FROM [Param] [D] INNER JOIN [Param] [F] ON [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName]
+                         WHERE [D].[ID] = [ClientPreferences].[DefaultID] AND [D].[Param] = [F].[TextField1])
+    WHERE [DefaultID] > 0
+      AND EXISTS (SELECT 1 FROM [Param] [F] WHERE [F].[Param] = 'CLIENT_PREFERENCES_FIELDS' AND [F].[Code] = [ClientPreferences].[FieldName] AND ISNULL([F].[NumField2], 0) = 0)
+END
+GO
+-- The listings of client preferences: each field's saved default (frmClientPrefValuesListing, which narrows
+-- it by DefaultID and DefaultCode), and the preference groups (frmClientPreferencesListing, whose Edit opens
+-- the group from its first column, ID, and its Description).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('frmClientPrefValuesListing',
+    'SELECT CP.[ID], ISNULL(GRP.[Description], '''') AS [GroupName], CP.[FieldName], ISNULL(P.[Description], '''') AS [Description], ISNULL(P.[TextField1], '''') AS [ParamName], CP.[DefaultID], CP.[DefaultCode], CP.[DefaultDesc], CP.[Hide], CP.[Mandatory], CP.[LastUpdated] FROM [ClientPreferences] CP LEFT JOIN [Param] P ON P.[Param] = ''CLIENT_PREFERENCES_FIELDS'' AND P.[Code] = CP.[FieldName] LEFT JOIN [Param] GRP ON GRP.[Param] = ''CLIENT_PREFERENCES_GROUPNAME'' AND GRP.[ID] = CP.[GroupNameID]',
+    '[GroupName], [Description]', 'Client preference values')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault]) VALUES
+    ('frmClientPrefValuesListing', 'ID', 'ID', 0, 0, 0),
+    ('frmClientPrefValuesListing', 'GroupName', 'Group', 1, 120, 0),
+    ('frmClientPrefValuesListing', 'Description', 'Preference', 2, 200, 1),
+    ('frmClientPrefValuesListing', 'DefaultID', 'Default ID', 3, 70, 0),
+    ('frmClientPrefValuesListing', 'DefaultCode', 'Default Code', 4, 100, 0),
+    ('frmClientPrefValuesListing', 'DefaultDesc', 'Default Description', 5, 200, 0)
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('frmClientPreferencesListing',
+    'SELECT GRP.[ID], GRP.[Code], GRP.[Description], (SELECT COUNT(*) FROM [Param] P WHERE P.[Param] = ''CLIENT_PREFERENCES_FIELDS'' AND P.[NumField1] = GRP.[ID] AND P.[Active] = 1) AS [Fields] FROM [Param] GRP WHERE GRP.[Param] = ''CLIENT_PREFERENCES_GROUPNAME''',
+    '[Description]', 'Client preferences')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault]) VALUES
+    ('frmClientPreferencesListing', 'ID', 'ID', 0, 0, 0),
+    ('frmClientPreferencesListing', 'Code', 'Code', 1, 120, 1),
+    ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
+    ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
+GO
+-- Where an import template's column goes straight into a pricing table (clsImport: a template field's NumField9,
+-- and NumField8 for quantity break pricing codes, name one of these by ID; CreateTemplateFromPricingCode finds
+-- them by Code): TextField1 the table, TextField2 the field, NumField1 the enumDataType (1 text, 2 date, 3 number).
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [NumField1]) VALUES
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.EffectiveDate', 'Effective date', 'PricingEffectiveDate', 'EffectiveDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.EndDate', 'End date', 'PricingEffectiveDate', 'EndDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.ReviewDate', 'Review date', 'PricingEffectiveDate', 'ReviewDate', 2),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MaximumQtyType', 'Maximum quantity type', 'PricingEffectiveDate', 'MaximumQtyTypeEnum', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MaximumQty', 'Maximum quantity', 'PricingEffectiveDate', 'MaximumQty', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.MinimumValue', 'Minimum value', 'PricingEffectiveDate', 'MinimumValue', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'ED.FixedValue', 'Fixed value', 'PricingEffectiveDate', 'FixedValue', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.QtyFrom', 'Quantity from', 'PricingQuantityBreak', 'QtyFrom', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.QtyTo', 'Quantity to', 'PricingQuantityBreak', 'QtyTo', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.ValuePerUnit', 'Value per unit', 'PricingQuantityBreak', 'ValuePerUnit', 3),
+    ('IMPORT_INTO_DIRECT_VALUES', 'QB.FixedValue', 'Fixed value (quantity break)', 'PricingQuantityBreak', 'FixedValue', 3)
+GO
+-- The kinds of column an import template's field holds (clsImport: a template field's NumField3 names one; NumField1 is
+-- its enumImportTemplateColumnType): the pricing fields a template made from a pricing code adds, and the key columns of
+-- its pricing tables.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'EFFECTIVEDATE', 'EffectiveDate', 1004), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'EXPIRYDATE', 'ExpiryDate', 1005), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'REVIEWDATE', 'ReviewDate', 1006),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MAXIMUMQTYTYPE', 'MaximumQtyType', 1111), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MAXIMUMQTY', 'MaximumQty', 1110), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'MINIMUMCHARGE', 'MinimumCharge', 1002),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'QTYBREAKNUMERICFROM', 'QtyBreakNumericFrom', 1009), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'QTYBREAKNUMERICTO', 'QtyBreakNumericTo', 1010), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATE_PER_UNIT', 'Rate Per Unit', 1100),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATE_FIXED_PRICE', 'Rate Fixed Price', 1101), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODSTORAGELOCATIONTYPE', 'ProdStorageLocationType', 251), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRICINGCALCMETHOD', 'PricingCalcMethod', 1070),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CARRIERCODE', 'CarrierCode', 25), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRICINGITEMCODE', 'PricingItemCode', 1042), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CHARGETYPECODE', 'ChargeTypeCode', 16),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CHARGEZONECODE', 'ChargeZoneCode', 1040), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CREDITORCODE', 'CreditorCode', 20), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'CUSTOMERGROUPCODE', 'CustomerGroupCode', 14),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEBTORCODE', 'DebtorCode', 10), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DRIVERCODE', 'DriverCode', 625), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FLATORCUMULATIVE', 'FlatOrCumulative', 1011),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FREIGHTTYPECODE', 'FreightTypeCode', 1085), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEPOTFROMCODE', 'DepotFromCode', 600), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FROMDELIVERYZONECODE', 'FromDeliveryZoneCode', 1050),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTCODE', 'ProductCode', 100), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'LOADTYPECODE', 'LoadTypeCode', 610), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PACKAGETYPECODE', 'PackageTypeCode', 515),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRINCIPALCODE', 'PrincipalCode', 12), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'COMMODITYCODE', 'CommodityCode', 40), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTGROUPCODE', 'ProductGroupCode', 103),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTTYPECODE', 'ProductTypeCode', 105), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'PRODUCTSTYLECODE', 'ProductStyleCode', 107), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SENDERRECEIVER', 'SenderReceiver', 54),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOPUDAREACODE', 'ToPUDAreaCode', 1030), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'RATECARD_RETURN_RECIPROCAL', 'Ratecard Return Reciprocal', 10009), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'ROUTECODE', 'RouteCode', 620),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'FROMPUDAREACODE', 'FromPUDAreaCode', 1020), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SERVICECODE', 'ServiceCode', 510), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORZONECODE', 'SubcontractorZoneCode', 1065),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORCHARGEACCOUNT', 'SubcontractorChargeAccount', 1067), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'DEPOTTOCODE', 'DepotToCode', 605), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOTALCUBICRANGE', 'TotalCubicRange', 1080),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TOTALITEMRANGE', 'TotalItemRange', 1082), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TODELIVERYZONECODE', 'ToDeliveryZoneCode', 1060), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'SUBCONTRACTORCODE', 'SubcontractorCode', 30),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'TRANSPORTMODECODE', 'TransportModeCode', 1090), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'UNITOFMEASURECODE', 'UnitOfMeasureCode', 50), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'VALUEADDINGTYPE', 'ValueAddingType', 1012),
+    ('IMPORT_TEMPLATE_COLUMN_TYPE', 'VEHICLETYPECODE', 'VehicleTypeCode', 615), ('IMPORT_TEMPLATE_COLUMN_TYPE', 'WAREHOUSECODE', 'WarehouseCode', 500)
+GO
+-- An import's destination (clsImport's enumImportGenDestinationType in NumField9): a template names its row in NumField1,
+-- and the import takes only a template made for its own destination.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField9]) VALUES
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'PRICING', 'Pricing', 1), ('IMPORT_GENERAL_DESTINATION_TYPE', 'DEBTOR', 'Customers', 20),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'CREDITOR', 'Suppliers', 30), ('IMPORT_GENERAL_DESTINATION_TYPE', 'IMS_PRODUCT', 'Inventory products', 40),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'WMS_PRODUCT', 'Warehouse products', 50), ('IMPORT_GENERAL_DESTINATION_TYPE', 'FUEL', 'Fuel transactions', 100),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'CREDITOR_INVOICE', 'Supplier invoices', 200), ('IMPORT_GENERAL_DESTINATION_TYPE', 'GL_BUDGET', 'GL budgets', 1000),
+    ('IMPORT_GENERAL_DESTINATION_TYPE', 'GL_REVISED_BUDGET', 'GL revised budgets', 1001), ('IMPORT_GENERAL_DESTINATION_TYPE', 'GENERIC', 'Generic', 9999)
+GO
+-- More mail-merge statements, one for each kind of document the e-mail builders merge (clsEmailTemplate.GetEmailTemplate):
+-- a support note (new, overdue and closed share it) with its customer and the user it is allocated to; a data
+-- wizard report and form; the task schedule that sends customer order import exceptions; and a rejected customer
+-- order's e-mail line (RefID the customer, NumField1 the product, TextField1 to 3 the order reference, customer
+-- reference and file), which the run filters on EmailLogLines.ID.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_SUPPORT_NOTES',
+    'SELECT * FROM (SELECT SN.[ID], SN.[TxnNo], SN.[TxnDate], SN.[Contact], SN.[ReportedBy], SN.[CustReference], SN.[NoteDescription], SN.[Detail], SN.[FixDetail], SN.[EstCompDate], SN.[CompletedDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ISNULL(U.[Name], '''') AS [AllocatedTo] FROM [Support_Notes] SN LEFT JOIN [Debtor] D ON D.[ID] = SN.[DebtorID] LEFT JOIN [User] U ON U.[ID] = SN.[AllocatedToID]) AS [Support_Notes]',
+    'Support note mail merge'),
+    ('MAILMERGE_DATAWIZARD_REPORT',
+    'SELECT * FROM (SELECT R.[ID], R.[Name], R.[Description], R.[ExportFileName], R.[ExportFilePath], R.[LastUpdated] FROM [DWZ_Report] R) AS [DWZ_Report]',
+    'Data wizard report mail merge'),
+    ('MAILMERGE_DATAWIZARD_FORM',
+    'SELECT * FROM (SELECT F.[ID], F.[Code], F.[Name], F.[Description], F.[DateUpdated] FROM [DWZ_Form] F) AS [DWZ_Form]',
+    'Data wizard form mail merge'),
+    ('MAILMERGE_CO_IMPORT_EXCEPTIONS',
+    'SELECT * FROM (SELECT T.[ID], T.[ScheduleName], T.[Description], T.[LastUpdated] FROM [TaskSchedule] T) AS [TaskSchedule]',
+    'Customer order import exceptions mail merge'),
+    ('MAILMERGE_REJECTED_CUSTOMER_ORDER',
+    'SELECT EmailLogLines.[ID], EmailLogLines.[TextField1] AS [OrderReference], EmailLogLines.[TextField2] AS [CustomerReference], EmailLogLines.[TextField3] AS [FileName], ISNULL(Debtor.[DebtorNo], '''') AS [DebtorCode], ISNULL(Debtor.[DebtorName], '''') AS [DebtorName], ISNULL(Product.[Code], '''') AS [ProductCode], ISNULL(Product.[LongDescription], '''') AS [ProductDesc] FROM [EmailLogLines] LEFT JOIN [Debtor] ON Debtor.[ID] = EmailLogLines.[RefID] LEFT JOIN [Product] ON Product.[ID] = EmailLogLines.[NumField1]',
+    'Rejected customer order mail merge')
+GO
+-- The finance, purchasing and transport documents' mail merges: an invoice or credit note (the run fills the
+-- customer's %DebtorID%, default phone and fax, and the company fields, and filters on [fms_invoiceheader].[ID]),
+-- a customer's statement (filtered on [Debtor].[ID]), a purchase order, and a consignment (%ConsignmentID% filled,
+-- filtered on [TMS_Consignment].[ID]).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_INVOICE',
+    'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[SubTotal], [fms_invoiceheader].[TotalTax], [fms_invoiceheader].[TotalAmount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%Get_Default_Telephone_Nbr%'' AS [DebtorTelephone], ''%Get_Default_Fax_Nbr%'' AS [DebtorFax], ''%CompanyName%'' AS [CompanyName], ''%SystemAuthorName%'' AS [AuthorName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
+    'Invoice mail merge'),
+    ('MAILMERGE_DEBTOR_STATEMENT',
+    'SELECT [Debtor].[ID], [Debtor].[DebtorNo], [Debtor].[DebtorName], [Debtor].[CurrentBalance], ''%Get_Default_Telephone_Nbr%'' AS [DebtorTelephone], ''%CompanyName%'' AS [CompanyName], ''%SystemAuthorName%'' AS [AuthorName] FROM [Debtor]',
+    'Customer statement mail merge'),
+    ('MAILMERGE_PURCHASE_ORDER',
+    'SELECT * FROM (SELECT PO.[ID], PO.[OrderNo], PO.[OrderDate], PO.[DateWanted], PO.[Reference], PO.[SupplierName], PO.[SupplierContact], PO.[ReceiverName], PO.[TotalAmount], ISNULL(U.[Name], '''') AS [EnteredBy] FROM [PurchaseOrder] PO LEFT JOIN [User] U ON U.[ID] = PO.[EnteredByID]) AS [PurchaseOrder]',
+    'Purchase order mail merge'),
+    ('MAILMERGE_CONSIGNMENT',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[Consignment_Date], C.[CustomerReference], C.[SenderName], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
+    'Consignment mail merge')
+GO
+-- The remaining mail-merge statements. Most types' runs append " WHERE [ID] = <document>", so these select from a
+-- derived table: a creditor payment's remittance advice, a creditor invoice and a subcontractor payment (each with its
+-- creditor), a pre-delivery confirmation and a consignment's pre-delivery booking (with the sender or receiver), a sales
+-- quote (also its pro-forma invoice) with its customer or prospect, a sales order's pro-forma invoice, a stock order, a
+-- cancelled customer order, a consignment for its pickup notice and in-transit alerts, and a manifest whose consignments
+-- were not scanned. A pallet load's run appends " WHERE [WMS_PalletLoad].[ID] = <load>" and fills the company fields; a
+-- consignment's proof of delivery fills %ConsignmentID%; the consignment invoice summary takes the invoice's path.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_REMITTANCE',
+    'SELECT * FROM (SELECT P.[ID], P.[PaymentNo], P.[PaymentDate], P.[PaymentReference], P.[TotalAmount], ISNULL(C.[Code], '''') AS [CreditorCode], ISNULL(C.[Name], '''') AS [CreditorName] FROM [FMS_CreditorPaymentsHeader] P LEFT JOIN [Creditor] C ON C.[ID] = P.[CreditorID]) AS [FMS_CreditorPaymentsHeader]',
+    'Remittance advice mail merge'),
+    ('MAILMERGE_CREDITOR_INVOICE',
+    'SELECT * FROM (SELECT I.[ID], I.[InvoiceNo], I.[InvoiceRef], I.[Reference], I.[InvoiceDate], I.[DueDate], I.[GrossAmount], I.[TaxAmount], I.[NettAmount], ISNULL(C.[Code], '''') AS [CreditorCode], ISNULL(C.[Name], '''') AS [CreditorName] FROM [FMS_CreditorInvoice] I LEFT JOIN [Creditor] C ON C.[ID] = I.[CreditorID]) AS [FMS_CreditorInvoice]',
+    'Creditor invoice mail merge'),
+    ('MAILMERGE_SUBCONTRACTOR_PAYMENT',
+    'SELECT * FROM (SELECT S.[ID], S.[PaymentNo], S.[PaymentDate], S.[TotalDeliveryHours], S.[TotalPickupHours], S.[NetAmount], S.[TotalTax], S.[TotalAmount], ISNULL(C.[Code], '''') AS [SubcontractorCode], ISNULL(C.[Name], '''') AS [SubcontractorName] FROM [SubcontractorPaymentHeader] S LEFT JOIN [TMS_Subcontractor] T ON T.[ID] = S.[SubcontractorID] LEFT JOIN [Creditor] C ON C.[ID] = T.[CreditorID]) AS [SubcontractorPaymentHeader]',
+    'Subcontractor payment mail merge'),
+    ('MAILMERGE_PRE_DELIVERY_CONFIRMATION',
+    'SELECT * FROM (SELECT PD.[ID], PD.[ConsignmentDeliveryDate], PD.[ManifestStartDate], PD.[ManifestFinishDate], PD.[BookedWith], ISNULL(M.[ManifestNumber], '''') AS [ManifestNumber], ISNULL(SR.[Code], '''') AS [ReceiverCode], ISNULL(SR.[Name], '''') AS [ReceiverName] FROM [TMS_PreDeliveryConfirmation] PD LEFT JOIN [TMS_Manifest] M ON M.[ID] = PD.[ManifestID] LEFT JOIN [SenderReceiver] SR ON SR.[ID] = PD.[SenderReceiverID]) AS [TMS_PreDeliveryConfirmation]',
+    'Pre-delivery confirmation mail merge'),
+    ('MAILMERGE_CONSIGNMENT_PRE_DELIVERY',
+    'SELECT * FROM (SELECT PD.[ID], PD.[BookinDate], PD.[BookedWith], ISNULL(SR.[Code], '''') AS [ReceiverCode], ISNULL(SR.[Name], '''') AS [ReceiverName] FROM [TMS_CNPreDelivery] PD LEFT JOIN [SenderReceiver] SR ON SR.[ID] = PD.[SenderReceiverID]) AS [TMS_CNPreDelivery]',
+    'Consignment pre-delivery mail merge'),
+    ('MAILMERGE_SALES_QUOTE',
+    'SELECT * FROM (SELECT Q.[ID], Q.[OrderNo], Q.[OrderDate], Q.[CustomerReference], Q.[Reference], Q.[DestinationName], COALESCE(D.[DebtorName], P.[ProspectName], '''') AS [CustomerName] FROM [SalesOrder_Quote] Q LEFT JOIN [Debtor] D ON D.[ID] = Q.[CustomerID] LEFT JOIN [Prospect] P ON P.[ID] = Q.[ProspectID]) AS [SalesOrder_Quote]',
+    'Sales quote mail merge'),
+    ('MAILMERGE_SALES_ORDER',
+    'SELECT * FROM (SELECT SO.[ID], SO.[OrderNo], SO.[BackOrderNo], SO.[OrderDate], SO.[CustomerReference], SO.[Reference], SO.[DestinationName], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [SalesOrder] SO LEFT JOIN [Debtor] D ON D.[ID] = SO.[CustomerID]) AS [SalesOrder]',
+    'Sales order mail merge'),
+    ('MAILMERGE_STOCK_ORDER',
+    'SELECT * FROM (SELECT SO.[ID], SO.[OrderNo], SO.[BackOrderNo], SO.[OrderDate], SO.[DateWanted], SO.[ETADate], SO.[Reference], SO.[DeliveryDocketNo], SO.[PrincipalName], SO.[SupplierName], SO.[ReceiverName] FROM [StockOrder] SO) AS [StockOrder]',
+    'Stock order mail merge'),
+    ('MAILMERGE_CUSTOMER_ORDER',
+    'SELECT * FROM (SELECT CO.[ID], CO.[OrderNo], CO.[BackOrderNo], CO.[OrderDate], CO.[CustomerReference], CO.[Reference], CO.[DestinationName], ISNULL(D.[DebtorNo], '''') AS [DebtorCode], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [CustomerOrder] CO LEFT JOIN [Debtor] D ON D.[ID] = CO.[CustomerID]) AS [CustomerOrder]',
+    'Customer order mail merge'),
+    ('MAILMERGE_CONSIGNMENT_ALERT',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[Consignment_Reference], C.[CustomerReference], C.[SenderName], C.[SenderContactName], C.[PickupDate], C.[PickupTimeFrom], C.[PickupTimeTo], C.[ReceiverName], C.[ReceiverContactName], C.[DeliveryDate], ISNULL(D.[DebtorName], '''') AS [DebtorName] FROM [TMS_Consignment] C LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID]) AS [TMS_Consignment]',
+    'Consignment pickup and in-transit mail merge'),
+    ('MAILMERGE_MANIFEST_NON_SCANNED',
+    'SELECT * FROM (SELECT M.[ID], M.[ManifestNumber], M.[DateEntered], M.[EstStartDateTime], M.[EstFinishDateTime], M.[LoadedBy] FROM [TMS_Manifest] M) AS [TMS_Manifest]',
+    'Manifest non-scanned consignments mail merge'),
+    ('MAILMERGE_CONSIGNMENT_POD',
+    'SELECT * FROM (SELECT C.[ID], C.[Consignment_Number], C.[CustomerReference], C.[ReceiverName], C.[ActualDeliveryDate], ISNULL(POD.[ReceivedBy], '''') AS [ReceivedBy], POD.[DateSigned], ISNULL(POD.[ConditionNote], '''') AS [ConditionNote], ''%CompanyName%'' AS [CompanyName] FROM [TMS_Consignment] C LEFT JOIN [TMS_POD] POD ON POD.[ID] = C.[PODID] WHERE C.[ID] = %ConsignmentID%) AS [TMS_Consignment]',
+    'Consignment proof of delivery mail merge'),
+    ('MAILMERGE_PALLET_LOAD',
+    'SELECT [WMS_PalletLoad].[ID], [WMS_PalletLoad].[LoadNo], [WMS_PalletLoad].[EnteredDate], [WMS_PalletLoad].[NumPallets], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [WMS_PalletLoad] LEFT JOIN [Debtor] ON [Debtor].[ID] = [WMS_PalletLoad].[CustomerID]',
+    'Pallet load mail merge'),
+    ('MAILMERGE_CONSIGNMENT_INVOICE_SUMMARY',
+    'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[TotalAmount], (SELECT COUNT(*) FROM [TMS_Consignment] WHERE [TMS_Consignment].[InvoiceID] = [fms_invoiceheader].[ID]) AS [ConsignmentCount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
+    'Consignment invoice summary mail merge')
 GO
 -- ==== End of the schema ====

@@ -59,4 +59,101 @@ Public Class DistributionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub UpdatedManualInvoiceIsDistributedIntoOneJournal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.chlHandler.UserID)
+        Try
+            Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+            AddParam(typConnection, "JOURNAL_TYPE", "GEN", 1)
+            AddParam(typConnection, "JOURNAL_TYPE", "REVAL", 12)
+            Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
+            AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+            Dim lManualID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
+            ' Sales 100.00 and GST 10.00 against trade debtors (GL account 12, the client's) 110.00.
+            Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = Today, .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110,
+                .ExchangeRate = 1, .NumField10 = lManualID, .GLPeriodID = lPeriodID}
+            typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 110, .LineID = 1, .Notes = "Storage"}}
+            typInvoice.InvoiceDistributions = {New cls_FMS_InvoiceDistribution With {.GL_AccountID = 41, .Description = "Sales", .Amount = -100},
+                                               New cls_FMS_InvoiceDistribution With {.GL_AccountID = 23, .Description = "GST", .Amount = -10},
+                                               New cls_FMS_InvoiceDistribution With {.GL_AccountID = 12, .Description = "Debtors", .Amount = 110}}
+            Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+            ' The invoice has been updated into the debtors' ledger.
+            Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_InvoiceHeader] SET [StatusID] = @StatusID WHERE [ID] = @ID", New Hashtable From {{"@StatusID", clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Updated, typConnection)}, {"@ID", typInvoice.ID}}))
+            Dim lstJournalIDs As New List(Of Long)
+
+            Assert.True(New clsDistributions_Invoice().GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_InvoiceHeader]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim lJournalID As Long = Assert.Single(lstJournalIDs)
+            Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection)
+            Assert.Equal(110.0, typJournal.Amount)
+            Assert.Equal(lPeriodID, typJournal.GL_PeriodID)
+            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [GL_AccountID]")
+            Assert.Equal({12L, 23L, 41L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+            Assert.Equal({110D, -10D, -100D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+            Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+            Assert.Equal(DBConnector.YesNoType.Yes, clsInvoiceHeader.GetFMS_InvoiceHeader(typInvoice.ID, typConnection).IsDistributed)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DebtorJournalsAreDistributedIntoOneJournalWithTheirOwnLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+        AddParam(typConnection, "JOURNAL_TYPE", "DJNL", 6)
+        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", eDocumentReferenceType.Debtor_Journal)
+        AddAutoNumber(typConnection, "DEBTOR_JOURNAL", "FMS_DebtorJournal", "JournalNo", "DJ")
+        Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
+        Dim lDebtorsID As Long = LedgerTests.AddGLAccount(typConnection, "1200")
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim typJournal As New cls_FMS_DebtorJournal With {.DebtorID = 7, .Amount = 15, .JournalDate = Today, .DueDate = Today.AddDays(30), .GLPeriodID = lPeriodID,
+            .StatusID = clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection), .ExchangeRate = 1}
+        typJournal.JournalDistributions = {New cls_FMS_DebtorJournalDist With {.GL_AccountID = lFeesID, .GL_LocationID = lLocationID, .Description = "Late fee", .Amount = -15},
+                                           New cls_FMS_DebtorJournalDist With {.GL_AccountID = lDebtorsID, .GL_LocationID = lLocationID, .Description = "Debtors", .Amount = 15}}
+        Assert.True(clsDebtorJournal.InsertFMS_DebtorJournal(typJournal, typConnection))
+        Dim lstJournalIDs As New List(Of Long)
+
+        Assert.True(New clsDistributions_DebtorJournal().GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorJournal]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim lJournalID As Long = Assert.Single(lstJournalIDs)
+        Assert.Equal(15.0, clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).Amount)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [Amount]")
+        Assert.Equal({lFeesID, lDebtorsID}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+        Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+        Assert.Equal(DBConnector.YesNoType.Yes, clsDebtorJournal.GetFMS_DebtorJournal(typJournal.ID, typConnection).IsDistributed)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CreditorJournalsAreDistributedIntoOneJournalWithTheirOwnLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+        AddParam(typConnection, "JOURNAL_TYPE", "CJNLD", 9)
+        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CJNL", eDocumentReferenceType.Creditor_Journal)
+        AddAutoNumber(typConnection, "CREDITOR_JOURNAL", "FMS_CreditorJournal", "JournalNo", "CJ")
+        Dim lStockID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
+        Dim lCreditorsID As Long = LedgerTests.AddGLAccount(typConnection, "2100")
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim typJournal As New cls_FMS_CreditorJournal With {.CreditorID = 4, .Amount = -40, .JournalDate = Today, .DueDate = Today.AddDays(30), .GLPeriodID = lPeriodID,
+            .StatusID = clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection), .ExchangeRate = 1}
+        typJournal.JournalDistributions = {New cls_FMS_CreditorJournalDist With {.GL_AccountID = lStockID, .GL_LocationID = lLocationID, .Description = "Short delivery", .Amount = -40},
+                                           New cls_FMS_CreditorJournalDist With {.GL_AccountID = lCreditorsID, .GL_LocationID = lLocationID, .Description = "Creditors", .Amount = 40}}
+        Assert.True(clsCreditorJournal.InsertFMS_CreditorJournal(typJournal, typConnection))
+        Dim lstJournalIDs As New List(Of Long)
+
+        Assert.True(New clsDistributions_CreditorJournal().GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorJournal]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim lJournalID As Long = Assert.Single(lstJournalIDs)
+        Assert.Equal(40.0, clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).Amount)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [Amount]")
+        Assert.Equal({lStockID, lCreditorsID}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+        Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsDistributed] FROM [FMS_CreditorJournal]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -241,4 +241,173 @@ Public Class StockCountTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A warehouse with an area, bin A-01 in it and 10 of a grouped product there. Returns {warehouse, bin, product, batch bin}.</summary>
+    Private Shared Function SeedTenToCount(typConnection As clsConnectionVars) As Long()
+        Dim lIDs(3) As Long
+        With typConnection.dbcConnector
+            Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "HARDWARE", 0)
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH6', 'Counted warehouse')"))
+            lIDs(0) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_WHArea] ([WarehouseID], [AreaCode], [Description], [Active]) VALUES (@WarehouseID, 'MAIN', 'Main area', 1)", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [WHAreaID], [Code], [Description]) VALUES (@WarehouseID, @AreaID, 'A-01', 'Aisle A')", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@AreaID", .Identity}}))
+            lIDs(1) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [ProductGroupID]) VALUES ('HINGE', 'Hinge', @GroupID)", New Hashtable From {{"@GroupID", lGroupID}}))
+            lIDs(2) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 10)", New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
+            lIDs(3) = .Identity
+        End With
+        Return lIDs
+    End Function
+
+    <Fact>
+    Public Sub ANewStocktakeTakesTheWarehousesStockAndFindsNoConflict()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedTenToCount(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
+        Dim typStocktake As New cls_Stocktake With {.Description = "Full count", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .IsFullWarehouseStocktake = DBConnector.YesNoType.Yes, .DateCreated = Now}
+
+        Assert.False(clsStocktake.StocktakeConflictExist(typStocktake, False, typConnection))
+        Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
+
+        Dim rowLine As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [WHBatchBinID], [SOHQty], [LineNo] FROM [StocktakeLine] WHERE [StocktakeID] = " & typStocktake.ID).Tables(0).Rows(0)
+        Assert.Equal(lIDs(3), CLng(rowLine("WHBatchBinID")))
+        Assert.Equal(10D, CDec(rowLine("SOHQty")))
+        Assert.Equal(1L, CLng(rowLine("LineNo")))
+        Assert.Equal("ST0001", clsStocktake.GetStocktake(typStocktake.ID, False, typConnection).SnapshotNo)
+        Assert.Equal(1D, ReadValue(typConnection, "SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = @ID", lIDs(3)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StockHeldByAnotherStocktakeIsAConflict()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedTenToCount(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Stocktake] ([Description], [WarehouseID], [StocktakeStatusID]) VALUES ('Open count', @WarehouseID, @StatusID)", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@StatusID", dicStatus(eStocktakeStatus.Generated)}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [InStockTake] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(3)}}))
+
+        Assert.True(clsStocktake.StocktakeConflictExist(New cls_Stocktake With {.WarehouseID = lIDs(0)}, False, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CountsSummariseIntoEachLinesCountedQuantity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedStocktake(typConnection, dicStatus(eStocktakeStatus.Generated))
+        For Each dCount As Integer In {3, 5}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [StocktakeLineCount] ([StocktakeID], [StocktakeLineID], [CountQty]) VALUES (@StocktakeID, @LineID, @Count)",
+                                                           New Hashtable From {{"@StocktakeID", lIDs(2)}, {"@LineID", lIDs(3)}, {"@Count", dCount}}))
+        Next
+
+        Assert.True(clsStocktakeLineCount.SummariseCountLines(clsStocktake.GetStocktake(lIDs(2), False, typConnection), typConnection))
+
+        Assert.Equal(8D, ReadValue(typConnection, "SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = @ID", lIDs(3)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CycleCountGenerationCountsAPrincipalsStockedProductOnACountingDay()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "CYCLE_COUNT_NUMBER", "WMS_CycleCountHeader", "CountNumber", "CC")
+        Dim typCategory As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .MinCounts = 12}
+        Dim lIDs(2) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [UseCycleCounting]) VALUES ('WH7', 'Cycled warehouse', 1)"))
+            lIDs(0) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([CycleCountLength], [UseCycleCounting]) VALUES (6, 1)"))
+            lIDs(1) = .Identity
+            typCategory.PrincipalID = lIDs(1)
+            Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typCategory, typConnection))
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID], [CycleCountCategoryID]) VALUES ('BOLT', 'Bolt', @PrincipalID, @CategoryID)", New Hashtable From {{"@PrincipalID", lIDs(1)}, {"@CategoryID", typCategory.ID}}))
+            lIDs(2) = .Identity
+            Dim colStock As New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@PrincipalID", lIDs(1)}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [PrincipalID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @PrincipalID, 10)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_CycleCountDays] ([WarehouseID], [PrincipalID], [MondayFlag], [TuesdayFlag], [WednesdayFlag], [ThursdayFlag], [FridayFlag], [SaturdayFlag], [SundayFlag]) VALUES (@WarehouseID, @PrincipalID, 1, 1, 1, 1, 1, 1, 1)", colStock))
+        End With
+        Dim clsGeneration As New clsCycleCountGeneration
+
+        clsGeneration.GenerateCycleCounts(typConnection, lIDs(0), Today, 0, lIDs(1))
+
+        Dim typCount As cls_WMS_CycleCountHeader = clsCycleCountHeader.GetWMS_CycleCountHeader(" WHERE [WarehouseID] = " & lIDs(0), typConnection)
+        Assert.Equal(Today, typCount.CountDate.Date)
+        Assert.Equal(lIDs(1), typCount.PrincipalID)
+        Assert.Equal(lIDs(2), CLng(typConnection.dbcConnector.GetDataSet("SELECT [ProductID] FROM [WMS_CycleCountLine] WHERE [CycleCountID] = " & typCount.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductWarehousesCycleCountCategoryFollowsItsDespatches()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWarehouseID, lPrincipalID As Long
+        Dim lProdWH(1) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [UseCycleCounting]) VALUES ('WH8', 'Cycled warehouse', 1)"))
+            lWarehouseID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([UseCycleCounting]) VALUES (1)"))
+            lPrincipalID = .Identity
+        End With
+        Dim typFast As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .PrincipalID = lPrincipalID, .MinDespatches = 2}
+        Dim typSlow As New cls_WMS_CycleCountCategory With {.Code = "C", .Description = "Slow movers", .PrincipalID = lPrincipalID, .MinDespatches = 0}
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typFast, typConnection))
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typSlow, typConnection))
+        With typConnection.dbcConnector
+            For nProduct As Integer = 0 To 1
+                Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID]) VALUES (@Code, @Code, @PrincipalID)", New Hashtable From {{"@Code", {"FAST", "SLOW"}(nProduct)}, {"@PrincipalID", lPrincipalID}}))
+                Dim colStock As New Hashtable From {{"@ProductID", .Identity}, {"@WarehouseID", lWarehouseID}, {"@PrincipalID", lPrincipalID}, {"@Despatched", Today.AddDays(-5)}}
+                Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [PrincipalID], [Active]) VALUES (@ProductID, @WarehouseID, @PrincipalID, 1)", colStock))
+                lProdWH(nProduct) = .Identity
+                If nProduct = 0 Then
+                    For nOrder As Integer = 1 To 2
+                        Assert.True(.ExecSQL("INSERT INTO [CustomerOrder] ([WarehouseID], [DespatchDate]) VALUES (@WarehouseID, @Despatched)", colStock))
+                        colStock("@OrderID") = .Identity
+                        Assert.True(.ExecSQL("INSERT INTO [CustomerOrderLine] ([CustomerOrderID], [ProductID], [QtyOrdered], [QtyShipped]) VALUES (@OrderID, @ProductID, 3, 3)", colStock))
+                    Next
+                End If
+            Next
+        End With
+
+        Call New clsCycleCountCategoryUpdate().UpdateWarehouseCategories(lWarehouseID, typConnection)
+
+        Assert.Equal(CDec(typFast.ID), ReadValue(typConnection, "SELECT [CycleCountCategoryID] FROM [WMS_ProdWH] WHERE [ID] = @ID", lProdWH(0)))
+        Assert.Equal(CDec(typSlow.ID), ReadValue(typConnection, "SELECT [CycleCountCategoryID] FROM [WMS_ProdWH] WHERE [ID] = @ID", lProdWH(1)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub WorkInProgressAStocktakeAltersIsRecordedAgainstIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.False(clsStocktakeWIPAffected.RecordsExistForStocktake(3, typConnection))
+
+        Assert.True(clsStocktakeWIPAffected.InsertStocktakeWIPAffected(New cls_StocktakeWIPAffected With {.StocktakeID = 3, .StocktakeLineID = 8, .BatchCardID = 21, .AlterQty = -2.5}, typConnection))
+
+        Assert.True(clsStocktakeWIPAffected.RecordsExistForStocktake(3, typConnection))
+        Assert.Equal(-2.5, clsStocktakeWIPAffected.GetStocktakeWIPAffected(" WHERE [StocktakeID] = 3", typConnection).AlterQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub EnteringAStocktakesCountsSavesThemAndReleasesItsStock()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedTenToCount(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
+        Dim typStocktake As New cls_Stocktake With {.Description = "Full count", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .IsFullWarehouseStocktake = DBConnector.YesNoType.Yes, .DateCreated = Now}
+        Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
+        Assert.True(clsStocktake.WarehousePrincipal_InStockTake(lIDs(0), 0, typConnection))
+        Dim typLine As cls_StocktakeLine = clsStocktakeLine.GetStocktakeLine(" WHERE [StocktakeID] = " & typStocktake.ID, typConnection)
+        typLine.CountQty = 9
+        Dim typEntry As cls_Stocktake = clsStocktake.GetStocktake(typStocktake.ID, False, typConnection)
+        typEntry.StocktakeStatusID = dicStatus(eStocktakeStatus.EntryCompleted)
+        typEntry.Notes = "Counted by two"
+
+        Assert.True(clsStocktake.SaveStocktakeEntry(typEntry, {typLine}, typConnection))
+
+        Assert.Equal(9D, ReadValue(typConnection, "SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = @ID", typLine.ID))
+        Assert.Equal("Counted by two", clsStocktake.GetStocktake(typStocktake.ID, False, typConnection).Notes)
+        Assert.Equal(0D, ReadValue(typConnection, "SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = @ID", lIDs(3)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
