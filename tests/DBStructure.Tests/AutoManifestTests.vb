@@ -94,4 +94,39 @@ Public Class AutoManifestTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TemplateKeepsItsVehiclesAndDeliveryRuns()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedManifestNumbering(typConnection)
+        Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo], [CubicCapacity], [WeightCapacity]) VALUES ('T01', 'ABC123', 40, 8000)"))
+        Dim lFleetID As Long = typConnection.dbcConnector.Identity
+        Dim lstRunIDs As New List(Of Long)
+        For Each sCode As String In {"NTH", "STH"}
+            Dim typRun As New cls_DeliveryRun With {.Code = sCode, .Description = sCode, .DepotID = lDepotID}
+            Assert.True(clsDeliveryRun.InsertDeliveryRun(typRun, typConnection))
+            lstRunIDs.Add(typRun.ID)
+        Next
+        Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(lDepotID, 0)
+        typTemplate.ManifestFleet = New List(Of cls_TMS_ManifestFleet) From {New cls_TMS_ManifestFleet With {.FleetID = lFleetID, .Weight = 8000, .Cubic = 40}}
+        typTemplate.DeliveryRuns = lstRunIDs.Select(Function(l) New cls_TMS_ManifestDeliveryRun With {.DeliveryRunID = l}).ToList()
+
+        Assert.True(clsTMS_ManifestTemplate.InsertTMS_Manifest(typTemplate, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_TMS_ManifestTemplate = clsTMS_ManifestTemplate.GetTMS_Manifest(typTemplate.ID, typConnection)
+        Dim typVehicle As cls_TMS_ManifestFleet = Assert.Single(typRead.ManifestFleet)
+        Assert.Equal(lFleetID, typVehicle.FleetID)
+        Assert.Equal(8000.0, typVehicle.Weight)
+        Assert.Equal(lstRunIDs, clsTMS_ManifestDeliveryRunTemplate.GetDeliveryRuns(typTemplate.ID, typConnection).Select(Function(r) r.DeliveryRunID).OrderBy(Function(l) l).ToList())
+        ' A run on this template is taken for any other template, not for itself.
+        Assert.True(clsTMS_ManifestDeliveryRunTemplate.IsExist_DeliveryRun(lstRunIDs(0), 0, typConnection))
+        Assert.False(clsTMS_ManifestDeliveryRunTemplate.IsExist_DeliveryRun(lstRunIDs(0), typTemplate.ID, typConnection))
+        ' Saved again with one run: the other is released.
+        typRead.DeliveryRuns = New List(Of cls_TMS_ManifestDeliveryRun) From {New cls_TMS_ManifestDeliveryRun With {.DeliveryRunID = lstRunIDs(1)}}
+        Assert.True(clsTMS_ManifestTemplate.UpdateTMS_Manifest(typRead, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(lstRunIDs(1), Assert.Single(clsTMS_ManifestDeliveryRunTemplate.GetDeliveryRuns(typTemplate.ID, typConnection)).DeliveryRunID)
+        Assert.False(clsTMS_ManifestDeliveryRunTemplate.IsExist_DeliveryRun(lstRunIDs(0), 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -140,4 +140,38 @@ Public Class ManifestTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DeliveryRunEditedInAnotherLanguageKeepsItsNameAndShowsItsDays()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' A one-week cycle from Monday 2 March 2026 that runs on weekdays.
+        Dim typSetup As New cls_TMS_DelivCycleSetup With {.StartDate = #3/2/2026#, .NumCycleWeeks = 1, .Monday_Valid = DBConnector.YesNoType.Yes, .Tuesday_Valid = DBConnector.YesNoType.Yes,
+            .Wednesday_Valid = DBConnector.YesNoType.Yes, .Thursday_Valid = DBConnector.YesNoType.Yes, .Friday_valid = DBConnector.YesNoType.Yes}
+        Dim typRun As New cls_DeliveryRun With {.Code = "NTH", .Description = "North side"}
+        typRun.DeliveryRunDays.Add(New cls_DeliveryRunDay With {.OffsetDays = 2})
+        typRun.DeliveryRunDays.Add(New cls_DeliveryRunDay With {.OffsetDays = 4})
+        Assert.True(clsDeliveryRun.InsertDeliveryRun(typRun, typConnection))
+
+        ' Edited in the second language: renamed there, and now going on day 1 only.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typRun.Code = "NRD"
+        typRun.Description = "Nordseite"
+        typRun.DeliveryRunDays.Clear()
+        typRun.DeliveryRunDays.Add(New cls_DeliveryRunDay With {.OffsetDays = 1, .StartTime = #3/2/2026 7:30:00 AM#})
+        Assert.True(clsDeliveryRun.UpdateDeliveryRun(typRun, typConnection), typConnection.chlHandler.GetMessageHistory())
+        typRun.Description = "Nord"
+        Assert.True(clsDeliveryRun.UpdateDeliveryRun(typRun, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal("North side", clsDeliveryRun.GetDeliveryRun(typRun.ID, typConnection).Description)
+        Assert.True(clsDeliveryRun_ML.IsExist_DeliveryRun_ML(typRun.ID, 2, typConnection))
+        Dim rTranslation As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable(clsDeliveryRun_ML.GetSQL_DeliveryRun_ML(" WHERE [DeliveryRunID] = " & typRun.ID, typConnection)).Rows.Cast(Of DataRow)())
+        Assert.Equal("Nord", rTranslation("Description"))
+        ' The cycle's schedule marks the one day the run now goes, with its start time.
+        Dim dvGrid As DataView = clsDeliveryRunDay.GetDeliveryRunGridData(typSetup, typRun.ID, typConnection)
+        Assert.Equal(5, dvGrid.Count)
+        Dim rSelected As DataRowView = Assert.Single(dvGrid.Cast(Of DataRowView)().Where(Function(r) CInt(r("Selected")) = DBConnector.YesNoType.Yes))
+        Assert.Equal(1, CInt(rSelected("OffsetDays")))
+        Assert.Equal(#3/2/2026 7:30:00 AM#, CDate(rSelected("StartTime")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

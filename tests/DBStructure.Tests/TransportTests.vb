@@ -106,6 +106,41 @@ Public Class TransportTests
     End Sub
 
     <Fact>
+    Public Sub ReplacedOdometerCarriesTheFleetsKilometresOn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Reading types keep their number in NumField1: 11 an odometer fitted, 12 one taken out.
+        Dim lInstallID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "INSTALL", eOdomReadingType.OdometerInstall)
+        TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "RETIRE", eOdomReadingType.OdometerRetire)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T01', 'ABC123')"))
+        Dim lFleetID As Long = typConnection.dbcConnector.Identity
+        Dim typOdometer As New cls_TMS_Odometer With {.FleetID = lFleetID, .InstallDate = #1/5/2026#}
+        Assert.True(clsOdometer.SaveTMS_Odometer(typOdometer, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim lFirstID As Long = typOdometer.ID
+
+        ' Taken out at 120000 km and replaced by one reading 500 km.
+        typOdometer.RetiredDate = #6/1/2026#
+        typOdometer.RetireOdomKms = 120000
+        typOdometer._NewOdomKms = 500
+        Assert.True(clsOdometer.SaveTMS_Odometer(typOdometer, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.NotEqual(lFirstID, typOdometer.ID)
+        Assert.Equal(#6/1/2026#, clsOdometer.GetTMS_Odometer(lFirstID, typConnection).RetiredDate)
+        Dim iOffset As Integer = -1
+        Assert.True(clsOdometer.GetOffset(lFleetID, #3/1/2026#, iOffset, typConnection))
+        Assert.Equal(0, iOffset)
+        Assert.True(clsOdometer.GetOffset(lFleetID, #7/1/2026#, iOffset, typConnection))
+        Assert.Equal(119500, iOffset)
+        Assert.False(clsOdometer.GetOffset(lFleetID, #1/1/2026#, iOffset, typConnection))
+        ' Fitted, taken out, fitted: the new odometer's reading counts on from the old one's.
+        Dim dtReadings As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [TypeID], [IndicatedOdomKms], [ActualOdomKms] FROM [TMS_OdometerReading] WHERE [FleetID] = @FleetID ORDER BY [ID]", New Hashtable From {{"@FleetID", lFleetID}})
+        Assert.Equal(3, dtReadings.Rows.Count)
+        Assert.Equal(lInstallID, CLng(dtReadings.Rows(2)("TypeID")))
+        Assert.Equal(500, CInt(dtReadings.Rows(2)("IndicatedOdomKms")))
+        Assert.Equal(120000, CInt(dtReadings.Rows(2)("ActualOdomKms")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ChargeZoneComesFromTheDepotsBeforeTheAreas()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
