@@ -4014,10 +4014,44 @@ CREATE TABLE [SenderReceiver] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(255) NOT NULL DEFAULT '',
     [Name] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ContactPerson] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Notes] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [AddressID] INT NOT NULL DEFAULT 0,
     [DebtorID] INT NOT NULL DEFAULT 0,
+    [DebtorDefault] INT NOT NULL DEFAULT 0,
     [CreditorID] INT NOT NULL DEFAULT 0,
+    [CreditorDefault] INT NOT NULL DEFAULT 0,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [SalesManID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [DealerID] INT NOT NULL DEFAULT 0,
     [DeliveryRunID] INT NOT NULL DEFAULT 0,
-    [DropSequence] INT NOT NULL DEFAULT 0
+    [DropSequence] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [PreDeliveryConfirmation] INT NOT NULL DEFAULT 0,
+    [SalesWarehouseID] INT NOT NULL DEFAULT 0,
+    [MergeBackOrdersFlag] INT NOT NULL DEFAULT 0,
+    [SubcontractorChargeAccountID] INT NOT NULL DEFAULT 0,
+    [SubcontractorCalculationAccountID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverGroupID] INT NOT NULL DEFAULT 0,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0,
+    [ConsignmentPickupOptionID] INT NOT NULL DEFAULT 0,
+    [VendorNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ExciseDoesNotApply] INT NOT NULL DEFAULT 0,
+    [SpecialInstructions] NVARCHAR(MAX) NULL,
+    [HandUnloadFlag] INT NOT NULL DEFAULT 0,
+    [TailLiftFlag] INT NOT NULL DEFAULT 0,
+    [DangerousGoodsFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_BankDeposit] (
@@ -7024,7 +7058,10 @@ GO
 -- now (grdConsignmentItemLine: %CONNOTEID%), a pallet load's pallets with their products (grdPalletLoadProducts:
 -- %PalletLoadID%), a trip plan's planned lines in the driver's time (grdTripPlanEst: %TripPlanID%, %TimeZoneID%), a work
 -- diary's lines in the diary's time with the fatigue reason of a breach (grdWorkDiary: %WorkDiaryID%, %LangID%; its caller
--- adds the ORDER BY).
+-- adds the ORDER BY), the documents a sender/receiver has on a manifest to confirm before pickup or delivery (their
+-- customer orders delivered to it, DocumentType 1, and stock orders picked up from it, 2, on the manifest's pickup and
+-- backload lines; Notes names the document) (grdPrePickupDeliveryConfirmation_Lines: %ManifestID%, %SenderReceiverID%,
+-- %LangID%).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
 VALUES ('grdConsignmentItemLine',
  'SELECT I.[ID], I.[ConsignmentLineID], I.[ItemNo], I.[Items], I.[Pallets], I.[PalletSpaces], I.[Weight], I.[Cubic], I.[DGWeightValue], ISNULL(I.[Barcode], '''') AS [Barcode], I.[Barcode2D], I.[ArticleNumber], I.[LastScanDate], I.[PODID], I.[CustomerOrderLineID], I.[StockOrderLineID], I.[ChildCNItemLineID], L.[Description], P.[LocationReferenceTypeID], P.[LocationReferenceID] FROM [TMS_CNItemLine] AS I INNER JOIN [TMS_ConsignmentLine] AS L ON L.[ID] = I.[ConsignmentLineID] LEFT JOIN [TMS_ConsignmentPlanning] AS P ON P.[CNItemLineID] = I.[ID] AND P.[InActualFlag] = 1 AND P.[OutActualFlag] = 0 WHERE L.[ConsignmentID] = %CONNOTEID% ORDER BY L.[ID], I.[ItemNo]',
@@ -7037,7 +7074,10 @@ VALUES ('grdConsignmentItemLine',
  '', 0, GETDATE(), 0, 0, 0, 0, 'A work diary''s lines: %WorkDiaryID% the diary, %LangID% the language of the reason; ordered by its caller.', 'Work diary'),
 ('grdTripPlanEst',
  'SELECT E.[ID], E.[TripPlanID], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [LineTime], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineDate], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineTime], E.[Location], E.[BreakTypeID], E.[BreakLength], DATEADD(MINUTE, CAST(E.[BreakLength] * 60 AS INT), dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag])) AS [EndRestTime], E.[CompliesFlag], E.[CompCompliesFlag], E.[ReasonID], E.[Notes], E.[RuleID], dbo.ConvertFromUTCDate(E.[BreachTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [BreachTime] FROM [TMS_TripPlanEstLine] AS E LEFT JOIN [TimeZone] AS TZ ON TZ.[ID] = %TimeZoneID% WHERE E.[TripPlanID] = %TripPlanID% ORDER BY E.[LineTime]',
- '', 0, GETDATE(), 0, 0, 0, 0, 'A trip plan''s planned lines: %TripPlanID% the plan, %TimeZoneID% the driver''s time zone.', 'Trip plan')
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A trip plan''s planned lines: %TripPlanID% the plan, %TimeZoneID% the driver''s time zone.', 'Trip plan'),
+('grdPrePickupDeliveryConfirmation_Lines',
+ 'SELECT DISTINCT 1 AS [DocumentType], CO.[ID] AS [DocumentID], C.[ID] AS [ConsignmentID], C.[Consignment_Number], ''Cust. Order '' + CO.[OrderNo] + ''-'' + CO.[BackOrderNo] AS [Notes] FROM [TMS_ManifestLine] AS ML INNER JOIN [TMS_CNItemLine] AS CNIL ON CNIL.[ID] = ML.[CNItemLineID] INNER JOIN [CustomerOrderLine] AS COL ON COL.[ID] = CNIL.[CustomerOrderLineID] INNER JOIN [CustomerOrder] AS CO ON CO.[ID] = COL.[CustomerOrderID] INNER JOIN [TMS_Consignment] AS C ON C.[ID] = ML.[ConsignmentID] WHERE ML.[ManifestID] = %ManifestID% AND ML.[ManifestType] IN (1, 9) AND CNIL.[CustomerOrderLineID] > 0 AND C.[ReceiverID] = %SenderReceiverID% UNION SELECT DISTINCT 2, SO.[ID], C.[ID], C.[Consignment_Number], ''Stock Order '' + ISNULL(SO.[OrderNo], '''') + ''-'' + ISNULL(SO.[BackOrderNo], '''') FROM [TMS_ManifestLine] AS ML INNER JOIN [TMS_CNItemLine] AS CNIL ON CNIL.[ID] = ML.[CNItemLineID] INNER JOIN [StockOrderLine] AS SOL ON SOL.[ID] = CNIL.[StockOrderLineID] INNER JOIN [StockOrder] AS SO ON SO.[ID] = SOL.[StockOrderID] INNER JOIN [TMS_Consignment] AS C ON C.[ID] = ML.[ConsignmentID] WHERE ML.[ManifestID] = %ManifestID% AND ML.[ManifestType] IN (1, 9) AND CNIL.[StockOrderLineID] > 0 AND C.[SenderID] = %SenderReceiverID% ORDER BY [Consignment_Number], [DocumentType], [DocumentID]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A sender/receiver''s documents to confirm on a manifest: %ManifestID% the manifest, %SenderReceiverID% the sender/receiver, %LangID% the language.', 'Pre-pickup/delivery confirmation')
 GO
 INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
 VALUES ('grdConsignmentItemLine', 'ItemNo', 'Item', '', 1, 50), ('grdConsignmentItemLine', 'Description', 'Description', '', 2, 200),
@@ -11349,7 +11389,11 @@ CREATE TABLE [SenderReceiver_ML] (
     [Code] NVARCHAR(255) NULL,
     [Name] NVARCHAR(255) NULL,
     [ContactPerson] NVARCHAR(255) NULL,
-    [Notes] NVARCHAR(MAX) NULL
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL
 )
 GO
 -- Sales order bulk slips: the codes (@UseCode 1) or descriptions of a slip's delivery runs in one line, joined with ', '.

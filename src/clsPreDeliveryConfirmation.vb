@@ -275,7 +275,7 @@ Public Class clsPreDeliveryConfirmation
             For Each typLine As DBStructure.cls_TMS_PreDeliveryConfirmationLine In typTMS_PreDeliveryConfirmation.Lines
                 typLine._RemoveFromManifest = False
                 ' identify orders not on their confirmed dates
-                typLine._eResult = CInt(Val(clsParamVar.GetValue(typConnection, "PREDELIVERY_CONFIRM_RESULT", ManageParameters.ReturnTypes.Description, typLine.ConfirmResultID, ManageParameters.ReturnTypes.ID, False, False)))
+                typLine._eResult = CInt(Val(clsParamVar.GetValue(typConnection, "PREDELIVERY_CONFIRM_RESULT", ManageParameters.ReturnTypes.ID, typLine.ConfirmResultID, ManageParameters.ReturnTypes.NumField1, False, False)))
                 typLine._eDocumentType = typLine.ReferenceTableTypeID
 
                 Select Case typLine._eDocumentType
@@ -1195,7 +1195,7 @@ Public Class clsPreDeliveryConfirmation
                 For Each typNewLine As DBStructure.cls_TMS_PreDeliveryConfirmationLine In typConfirm.Lines
                     For Each typLine As DBStructure.cls_TMS_PreDeliveryConfirmationLine In typTMS_PreDeliveryConfirmation.Lines
                         If typLine.ReferenceTableTypeID = typNewLine.ReferenceTableTypeID AndAlso typLine.ReferenceTableID = typNewLine.ReferenceTableID Then
-                            typNewLine._eResult = CInt(Val(clsParamVar.GetValue(typConnection, "PREDELIVERY_CONFIRM_RESULT", ManageParameters.ReturnTypes.Description, typNewLine.ConfirmResultID, ManageParameters.ReturnTypes.ID, False, False)))
+                            typNewLine._eResult = CInt(Val(clsParamVar.GetValue(typConnection, "PREDELIVERY_CONFIRM_RESULT", ManageParameters.ReturnTypes.ID, typNewLine.ConfirmResultID, ManageParameters.ReturnTypes.NumField1, False, False)))
                             If typNewLine._eResult = enumResult.DateConfirmed Then
                                 typTMS_PreDeliveryConfirmation.ID = typConfirm.ID
                                 bReturnValue = True

@@ -245,4 +245,50 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ConfirmationRequestNamesTheReceiversOrdersOnTheManifestAndIsQueuedByEmail()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        ' New lines start Unknown (result 0); once e-mailed they read DetailsSentByEmail (10).
+        TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "UNKNOWN", CInt(clsPreDeliveryConfirmation.enumResult.Unknown))
+        Dim lEmailedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "EMAILED", CInt(clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail))
+        ' The e-mail queue's statuses, run types and numbering, and a template for pre-delivery confirmations.
+        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim lCreatedID As Long = TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @ID", New Hashtable From {{"@ID", lCreatedID}}))
+        TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "PREDELIVERY", EnumEmailLogRunType.PreDeliveryConfirmation)
+        TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "PREDELIVERY", EnumEmailLogDetailRunType.PreDeliveryConfirmation)
+        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', @Code, 'Pre-delivery confirmation', @Enum)",
+                                New Hashtable From {{"@Code", CStr(CInt(EnumEmailAndExportType.PreDeliveryConfirmation))}, {"@Enum", CInt(EnumEmailAndExportType.PreDeliveryConfirmation)}}))
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(New cls_EmailDocumentTemplate With {.TemplateName = "Pre-delivery", .TemplateForID = dbc.Identity, .Sender = "dispatch@example.test", .Subject = "Please confirm", .Active = 1, .Filename = "", .DefaultPath = ""}, typConnection))
+        ' A receiver with a default e-mail address, and a manifest carrying one of its customer orders back to it.
+        Assert.True(dbc.ExecSQL("INSERT INTO [SenderReceiver] ([Code], [Name], [PreDeliveryConfirmation]) VALUES ('R1', 'Bolt Traders', 1)"))
+        Dim lReceiverID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Email] ([EmailTypeID], [ReferenceID], [ReferenceType], [EmailAddress], [IsDefault]) VALUES (0, @ID, @Type, 'orders@bolt.example.test', 1)", New Hashtable From {{"@ID", lReceiverID}, {"@Type", CInt(ReferenceType.SENDERRECEIVER)}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverID]) VALUES ('CN000001', @ID)", New Hashtable From {{"@ID", lReceiverID}}))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo]) VALUES ('SO1', '0')"))
+        Dim lOrderID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrderLine] ([CustomerOrderID]) VALUES (@ID)", New Hashtable From {{"@ID", lOrderID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNItemLine] ([CustomerOrderLineID]) VALUES (@ID)", New Hashtable From {{"@ID", dbc.Identity}}))
+        Dim lItemID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber]) VALUES ('M00001')"))
+        Dim lManifestID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID], [ManifestType]) VALUES (@ManifestID, @ConsignmentID, @ItemID, @Type)",
+                                New Hashtable From {{"@ManifestID", lManifestID}, {"@ConsignmentID", lConsignmentID}, {"@ItemID", lItemID}, {"@Type", CInt(e_ManifestType.BackLoad_Order_NB_Delivery)}}))
+
+        Assert.True(clsPreDeliveryConfirmation.EmailConfirmationRequest(typConnection, lManifestID, lReceiverID, False), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_TMS_PreDeliveryConfirmation = clsPreDeliveryConfirmation.GetTMS_PreDeliveryConfirmation(" WHERE ManifestID = " & lManifestID & " AND SenderReceiverID = " & lReceiverID, typConnection)
+        Dim typLine As cls_TMS_PreDeliveryConfirmationLine = Assert.Single(typRead.Lines)
+        Assert.Equal(CLng(clsPreDeliveryConfirmation.enumDocumentType.CustomerOrder), typLine.ReferenceTableTypeID)
+        Assert.Equal(lOrderID, typLine.ReferenceTableID)
+        Assert.Equal(lEmailedID, typLine.ConfirmResultID)
+        Assert.Equal("Cust. Order SO1-0", typLine.Notes)
+        ' The request waits in the e-mail queue under the receiver's code.
+        Assert.Equal("R1", dbc.GetDataTable("SELECT [RefNo] FROM [EmailLogLines] WHERE [RefID] = @ID", New Hashtable From {{"@ID", typRead.ID}}).Rows(0)(0).ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -174,4 +174,49 @@ Public Class ManifestTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ManifestKeepsItsDriversTimesAndExtraCosts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')"))
+        Dim lDepotID As Long = dbc.Identity
+        Dim lHourID As Long = TestDatabase.AddParam(typConnection, "UOM", "HR", 0)
+        Dim typToll As New cls_TMS_ExtraCost With {.Code = "TOLL", .Description = "Road toll", .GLAccountID = 61, .ApplyFuelLevy = DBConnector.YesNoType.Yes}
+        Assert.True(clsExtraCost.InsertTMS_ExtraCost(typToll, typConnection))
+        Dim lTollID As Long = clsExtraCost.GetTMS_ExtraCostID(" WHERE [Code] = 'TOLL'", typConnection)
+        Dim typWait As New cls_TMS_ExtraCost With {.Code = "WAIT", .Description = "Waiting time", .GLAccountID = 62}
+        Assert.True(clsExtraCost.InsertTMS_ExtraCost(typWait, typConnection))
+        Dim lWaitID As Long = clsExtraCost.GetTMS_ExtraCostID(" WHERE [Code] = 'WAIT'", typConnection)
+        Dim typManifest As New cls_TMS_Manifest With {.FromDepotID = lDepotID, .ToDepotID = lDepotID, .FromLocationType = e_LocationType.Depot, .ToLocationType = e_LocationType.Depot}
+        clsTMS_Manifest.PopulateFromDepot(typManifest, typConnection)
+        typManifest.ManifestExtraCosts.Add(New cls_TMS_ManifestExtraCost With {.ChargeID = lTollID, .Description = "M5 toll", .Quantity = 2, .Rate = 7.5, .Total = 15})
+        typManifest.ManifestExtraCosts.Add(New cls_TMS_ManifestExtraCost With {.ChargeID = lWaitID, .UOMID = lHourID, .Description = "Held at dock", .Quantity = 1.5, .Rate = 60, .Total = 90})
+        ' Two drivers, the first one in charge; the times of the run as planned, listed in their row order.
+        For Each sDriver As String In {"Sam Jones", "Ali Khan"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([EmployeeNo], [Name]) VALUES (@Name, @Name)", New Hashtable From {{"@Name", sDriver}}))
+            typManifest.ManifestDriver.Add(New cls_TMS_ManifestDriver With {.DriverID = dbc.Identity, .MainDriver = If(sDriver = "Sam Jones", 1, 0)})
+        Next
+        Dim lLoadID As Long = TestDatabase.AddParam(typConnection, "MANIFEST_TIME_TYPE", "LOAD", 0)
+        Dim lTravelID As Long = TestDatabase.AddParam(typConnection, "MANIFEST_TIME_TYPE", "TRAVEL", 0)
+        typManifest.ManifestTimes.Add(New cls_TMS_ManifestTimes With {.TypeID = lTravelID, .EstStartTime = #3/2/2026 9:00:00 AM#, .EstEndTime = #3/2/2026 1:00:00 PM#, .RowOrder = 2})
+        typManifest.ManifestTimes.Add(New cls_TMS_ManifestTimes With {.TypeID = lLoadID, .EstStartTime = #3/2/2026 8:00:00 AM#, .EstEndTime = #3/2/2026 9:00:00 AM#, .RowOrder = 1})
+
+        Assert.True(clsTMS_Manifest.InsertTMS_Manifest(typManifest, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim lstDrivers As List(Of cls_TMS_ManifestDriver) = clsTMS_ManifestDriver.GetManifestDrivers(typManifest.ID, typConnection)
+        Assert.Equal(2, lstDrivers.Count)
+        Assert.Equal("Sam Jones", clsTMS_ManifestDriver.GetManifestDriver(typManifest.ID, typConnection).Tables(0).Select("MainDriver = 1").Single()("Name"))
+        Assert.Equal({lLoadID, lTravelID}, clsTMS_ManifestTimes.GetAllManifestTimes(typManifest.ID, typConnection).Select(Function(t) t.TypeID).ToArray())
+        Assert.Equal(#3/2/2026 1:00:00 PM#, clsTMS_ManifestTimes.GetAllManifestTimes(typManifest.ID, typConnection)(1).EstEndTime)
+        Dim dtsCosts As DataSet = clsTMS_ManifestExtraCost.GetManifestExtraCosts(typManifest.ID, typConnection)
+        Assert.Equal(2, dtsCosts.Tables(0).Rows.Count)
+        Dim typWaiting As cls_TMS_ManifestExtraCost = clsTMS_ManifestExtraCost.GetTMS_ManifestExtraCost(" WHERE [TMS_ManifestExtraCost].[ChargeID] = " & lWaitID, typConnection)
+        Assert.Equal("WAIT", typWaiting._ChargeCode)
+        Assert.Equal("HR", typWaiting._UOMCode)
+        Assert.Equal(90.0, typWaiting.Total)
+        Assert.Equal(DBConnector.YesNoType.Yes, clsTMS_ManifestExtraCost.GetTMS_ManifestExtraCost(" WHERE [TMS_ManifestExtraCost].[ChargeID] = " & lTollID, typConnection)._ApplyFuelLevy)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

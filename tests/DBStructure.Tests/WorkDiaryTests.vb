@@ -79,4 +79,30 @@ Public Class WorkDiaryTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TimeZoneWithDaylightSavingConvertsLocalTimes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The process keeps each time zone it has read by its ID (clsTimeZone's cache), so this test's zones are numbered past
+        ' those other tests' databases give out.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TimeZone] ([ID], [Code]) VALUES (@ID, 'SPARE')", New Hashtable From {{"@ID", 9000}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("DELETE FROM [TimeZone] WHERE [ID] = @ID", New Hashtable From {{"@ID", 9000}}))
+        ' Sydney: ten hours ahead, one more in its summer; Perth: eight hours ahead all year.
+        Dim typSydney As New cls_TimeZone With {.Code = "NSW", .Description = "Sydney", .TimeZoneID = "AUS Eastern Standard Time", .Offset = 10, .DSTUsedFlag = DBConnector.YesNoType.Yes}
+        typSydney.DSTDates.Add(New cls_TimeZoneDSTDate With {.StartDate = #2025-10-05 02:00#, .EndDate = #2026-04-05 03:00#})
+        Assert.True(clsTimeZone.InsertTimeZone(typSydney, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim typPerth As New cls_TimeZone With {.Code = "WA", .Description = "Perth", .TimeZoneID = "W. Australia Standard Time", .Offset = 8}
+        Assert.True(clsTimeZone.InsertTimeZone(typPerth, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(#2025-10-05 02:00#, Assert.Single(clsTimeZone.GetTimeZone(typSydney.ID, False, typConnection).DSTDates).StartDate)
+        Assert.True(clsTimeZone.IsExist_TimeZone("NSW", typPerth.ID, typConnection))
+        Assert.False(clsTimeZone.IsExist_TimeZone("NSW", typSydney.ID, typConnection))
+        ' Noon in Sydney's summer is 01:00 UTC; in its winter, 02:00 UTC is noon.
+        Assert.Equal(#2026-01-15 01:00#, clsTimeZone.GetDateInUTC(#2026-01-15 12:00#, typSydney.ID, typConnection))
+        Assert.Equal(#2026-06-15 12:00#, clsTimeZone.GetFromUTCDate(#2026-06-15 02:00#, typSydney.ID, typConnection))
+        ' Noon in Sydney's summer is 09:00 in Perth, 10:00 in its winter.
+        Assert.Equal(#2026-01-15 09:00#, clsTimeZone.ConvertDate(#2026-01-15 12:00#, typSydney.ID, typPerth.ID, typConnection))
+        Assert.Equal(#2026-06-15 10:00#, clsTimeZone.ConvertDate(#2026-06-15 12:00#, typSydney.ID, typPerth.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
