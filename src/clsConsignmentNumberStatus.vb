@@ -57,7 +57,7 @@ Public Class clsConsignmentNumberStatus
 
         Try
             Dim lStatusID As Long = clsConsignmentNumber.GetConsignmentNumber(" WHERE " & vbNewLine & _
-                                                                              " ConsignmentNumberNo = " & typConnection.dbcConnector.Str2SQL(sConsignmentNumberNo), typConnection).StatusID
+                                                                              " ConsignmentNumber = " & typConnection.dbcConnector.Str2SQL(sConsignmentNumberNo), typConnection).StatusID
 
             ' Matching is by ID only, so two statuses configured with the same ID resolve to the
             ' first branch.

@@ -724,7 +724,7 @@ Public Class clsSenderReceiver
                 Next
 
                 sSQL = SaveSenderReceiverDeliveryChargeAccountDetails(typSenderReceiver, typConnection)
-                bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
+                If sSQL <> "" Then bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             End If
 

@@ -291,4 +291,30 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub RegisteredConsignmentNumberIsUsedByTheConsignmentThatTakesIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' CONSIGNMENT_NUMBER_STATUS rows keep the status in NumField1: 1 available, 2 used, 3 cancelled; the calling program reads them once.
+        For Each eStatus As eConsignmentNumberStatus In {eConsignmentNumberStatus.Available, eConsignmentNumberStatus.Used, eConsignmentNumberStatus.Cancelled}
+            TestDatabase.AddParam(typConnection, "CONSIGNMENT_NUMBER_STATUS", eStatus.ToString.ToUpper, CInt(eStatus))
+        Next
+        Dim clsStatuses As New clsConsignmentNumberStatus(typConnection)
+        Dim lAvailableID As Long = clsConsignmentNumberStatus.Available.ID
+        Dim typNumbers() As cls_CNRegister = {New cls_CNRegister With {.ConsignmentNumber = "ACM0001", .SenderReceiverID = 5, .StatusID = lAvailableID},
+                                              New cls_CNRegister With {.ConsignmentNumber = "ACM0002", .SenderReceiverID = 5, .StatusID = lAvailableID}}
+        Assert.True(clsConsignmentNumber.InsertConsignmentNumber(typNumbers, typConnection))
+
+        Dim typFirst As cls_CNRegister = clsConsignmentNumber.GetConsignmentNumber(" WHERE [SenderReceiverID] = 5 AND [StatusID] = " & lAvailableID & " ORDER BY [ConsignmentNumber]", typConnection)
+        Assert.Equal("ACM0001", typFirst.ConsignmentNumber)
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = typFirst.ConsignmentNumber, ._CNRegisterID = typFirst.ID, .Consignment_Date = #3/9/2026#, .ExtraChargeLines = {}}
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim lSecondID As Long = clsConsignmentNumber.GetConsignmentNumber(" WHERE [ConsignmentNumber] = 'ACM0002'", typConnection).ID
+        Assert.True(clsConsignmentNumber.UpdateConsignmentNumberStatus(lSecondID, eConsignmentNumberStatus.Cancelled, -1, typConnection))
+
+        Assert.Equal(typConsignment.ID, clsConsignmentNumber.GetConsignmentNumber(typFirst.ID, typConnection).ConsignmentID)
+        Assert.Same(clsConsignmentNumberStatus.Used, clsConsignmentNumberStatus.GetConsignmentNumberStatus("ACM0001", typConnection))
+        Assert.Same(clsConsignmentNumberStatus.Cancel, clsConsignmentNumberStatus.GetConsignmentNumberStatus("ACM0002", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

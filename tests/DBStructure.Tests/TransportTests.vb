@@ -141,6 +141,65 @@ Public Class TransportTests
     End Sub
 
     <Fact>
+    Public Sub DefaultDebtorOfASenderAndReceiverIsFoundBothWaysWhenReciprocal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D001', 'Acme Stores')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Dim lstPartyIDs As New List(Of Long)
+        For Each sCode As String In {"SYDWH", "BOLT"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+            lstPartyIDs.Add(dbc.Identity)
+        Next
+        Dim typDefault As New cls_TMS_DefaultDebtor With {.SenderID = lstPartyIDs(0), .ReceiverID = lstPartyIDs(1), .DebtorID = lDebtorID}
+
+        Assert.True(clsTMS_DefaultDebtor.SaveTMS_DefaultDebtor(typDefault, typConnection))
+
+        Dim lDefaultID As Long = clsTMS_DefaultDebtor.GetTMS_DefaultDebtorForSenderReceiver(lstPartyIDs(0), lstPartyIDs(1), False, False, typConnection).ID
+        Assert.NotEqual(0L, lDefaultID)
+        ' Freight the other way is charged to it only once the pair is marked reciprocal.
+        Assert.Equal(0L, clsTMS_DefaultDebtor.GetTMS_DefaultDebtorForSenderReceiver(lstPartyIDs(1), lstPartyIDs(0), True, False, typConnection).ID)
+        typDefault = clsTMS_DefaultDebtor.GetTMS_DefaultDebtor(lDefaultID, False, typConnection)
+        typDefault.ReciprocalFlag = 1
+        Assert.True(clsTMS_DefaultDebtor.SaveTMS_DefaultDebtor(typDefault, typConnection))
+        Dim typReverse As cls_TMS_DefaultDebtor = clsTMS_DefaultDebtor.GetTMS_DefaultDebtorForSenderReceiver(lstPartyIDs(1), lstPartyIDs(0), True, True, typConnection)
+        Assert.Equal(lDefaultID, typReverse.ID)
+        Assert.Equal("SYDWH", typReverse._SenderCode)
+        Assert.Equal("D001", typReverse._DebtorCode)
+        Assert.Single(clsTMS_DefaultDebtor.GetTMS_DefaultDebtorList(" WHERE [DebtorID] = " & lDebtorID, False, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SenderReceiverIsSavedWithTheDepotsThatServeIt()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lstDepotIDs As New List(Of Long)
+        For Each sCode As String In {"SYD", "NEW"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+            lstDepotIDs.Add(dbc.Identity)
+        Next
+        Dim typArea As New cls_PickupDeliveryArea With {.Code = "HUNTER", .Description = "Hunter valley", .DepotID = lstDepotIDs(1)}
+        Assert.True(clsPickupDeliveryArea.InsertPickupDeliveryArea(typArea, typConnection))
+        Dim typParty As New cls_SenderReceiver With {.Code = "BOLT", .Name = "Bolt Traders", .ContactPerson = "Jo", .PreDeliveryConfirmation = DBConnector.YesNoType.Yes, .VendorNumber = "V77"}
+        typParty.Address = New cls_Address With {.Address = "9 High Street", .Suburb = "Maitland", .Postcode = "2320"}
+        typParty.SenderReceiverDepot.Add(New cls_SenderReceiverDepot With {.DepotID = lstDepotIDs(0), .Distance = 160})
+        typParty.SenderReceiverDepot.Add(New cls_SenderReceiverDepot With {.DepotID = lstDepotIDs(1), .AreaID = typArea.ID, .Distance = 30, .IsDefault = DBConnector.YesNoType.Yes})
+
+        Assert.True(clsSenderReceiver.InsertSenderReceiver(typParty, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_SenderReceiver = clsSenderReceiver.GetSenderReceiver(typParty.ID, typConnection)
+        Assert.Equal("Jo", typRead.ContactPerson)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.PreDeliveryConfirmation)
+        Assert.Equal("V77", typRead.VendorNumber)
+        Assert.Equal(2, clsSenderReceiverDepot.GetSenderReceiverDepotList(typParty.ID, typConnection).Count)
+        Assert.Equal(160.0, clsSenderReceiverDepot.GetSenderReceiverDepot_byDepot(typParty.ID, lstDepotIDs(0), typConnection).Distance)
+        ' The area's own depot serves it.
+        Assert.Equal(DBConnector.YesNoType.Yes, clsSenderReceiverDepot.GetSenderReceiverDepot_byArea(typParty.ID, typArea.ID, typConnection).IsDefault)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ChargeZoneComesFromTheDepotsBeforeTheAreas()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
