@@ -219,4 +219,29 @@ Public Class ManifestTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub VehicleTypeEditedInAnotherLanguageIsReadInEach()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Names are shown in the user's language (SYS_PREFERENCES LANGCOMBO).
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)"))
+        Assert.True(clsVehicleType.InsertTMS_VehicleType(New cls_TMS_VehicleType With {.Code = "RIGID", .Description = "Rigid truck", .Tyres = 6, .KGCapacity = 8000}, typConnection))
+        Dim typType As cls_TMS_VehicleType = clsVehicleType.GetTMS_VehicleType(" WHERE [Code] = 'RIGID'", typConnection)
+
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typType.Code = "STARR"
+        typType.Description = "Starrer LKW"
+        typType.KGCapacity = 9000
+        Assert.True(clsVehicleType.UpdateTMS_VehicleType(typType, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_TMS_VehicleType = clsVehicleType.GetTMS_VehicleType(typType.ID, typConnection)
+        Assert.Equal("Starrer LKW", typRead.Description)
+        Assert.Equal(9000.0, typRead.KGCapacity)
+        Assert.True(clsVehicleType_ML.IsExist_TMS_VehicleType_ML(typType.ID, 2, typConnection))
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("Rigid truck", clsVehicleType.GetTMS_VehicleType(typType.ID, typConnection).Description)
+        Assert.True(clsVehicleType.IsExist_TMS_VehicleType("RIGID", 0, typConnection))
+        Assert.False(clsVehicleType.IsExist_TMS_VehicleType("RIGID", typType.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -137,4 +137,32 @@ Public Class PaymentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SubcontractorZoneIsFoundByItsPostcodesWhileActive()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lstPostcodeIDs As New List(Of Long)
+        For Each sSuburb As String In {"MAITLAND", "CESSNOCK"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [Postcode] ([Postcode], [Suburb], [Active]) VALUES (@Postcode, @Suburb, 1)", New Hashtable From {{"@Postcode", If(sSuburb = "MAITLAND", "2320", "2325")}, {"@Suburb", sSuburb}}))
+            lstPostcodeIDs.Add(dbc.Identity)
+        Next
+        Dim typZone As New cls_TMS_SubcontractorZone With {.SubcontractorID = 4, .Code = "HUN", .Description = "Hunter", .TransitDays = 1}
+        typZone.Lines.AddRange(lstPostcodeIDs.Select(Function(l) New cls_TMS_SubcontractorZoneLine With {.PostCodeID = l}))
+
+        Assert.True(clsTMS_SubcontractorZone.InsertTMS_SubcontractorZone(typZone, True, typConnection))
+
+        Assert.Equal(typZone.ID, clsTMS_SubcontractorZone.GetSubcontractorZone(4, "CESSNOCK", "2325", typConnection).ID)
+        Assert.Equal(2, clsTMS_SubcontractorZone.GetSubcontractorZone(typZone.ID, typConnection, True).Lines.Count)
+        ' A second zone of the subcontractor may take neither its code nor its postcodes.
+        Dim typOther As New cls_TMS_SubcontractorZone With {.SubcontractorID = 4, .Code = "HUN", .Description = "Upper Hunter"}
+        typOther.Lines.Add(New cls_TMS_SubcontractorZoneLine With {.PostCodeID = lstPostcodeIDs(0)})
+        Assert.True(clsTMS_SubcontractorZone.IsExistTMS_SubcontractorZone(typOther, False, typConnection))
+        Assert.Equal("Duplicate found MAITLAND 2320 in Zone HUN Hunter", clsTMS_SubcontractorZone.CheckPostCodesNotExistInZones(typOther, typConnection))
+        ' Once inactive it serves none.
+        Assert.True(clsTMS_SubcontractorZone.SetActive(typZone.ID, False, typConnection))
+        Assert.Equal(0L, clsTMS_SubcontractorZone.GetSubcontractorZone(4, "CESSNOCK", "2325", typConnection).ID)
+        Assert.Equal("", clsTMS_SubcontractorZone.CheckPostCodesNotExistInZones(typOther, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
