@@ -317,4 +317,24 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ConsignmentKeepsItsPalletExchanges()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ExtraChargeLines = {}, ._SaveConsignmentPallet = True}
+        typConsignment.PalletDetail.Add(New cls_TMS_ConsignmentPallet With {.PalletCompanyID = 3, .QtyIn = 4, .QtyOut = 2, .PalletTransferNo = "PT-881"})
+
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim rPallet As DataRow = Assert.Single(clsTMS_ConsignmentPallet.GetConsignmentPallets(typConsignment, typConnection).Tables(0).Rows.Cast(Of DataRow)())
+        Assert.Equal("PT-881", rPallet("PalletTransferNo"))
+        Dim typPallet As cls_TMS_ConsignmentPallet = clsTMS_ConsignmentPallet.GetTMS_ConsignmentPallet(CLng(rPallet("ID")), typConnection)
+        Assert.Equal(4.0, CDbl(typPallet.QtyIn))
+        ' Saved again, its exchanges are replaced, not added to.
+        typConsignment.PalletDetail.Clear()
+        typConsignment.PalletDetail.Add(New cls_TMS_ConsignmentPallet With {.PalletCompanyID = 3, .QtyIn = 5, .PalletTransferNo = "PT-882"})
+        Assert.True(clsTMS_ConsignmentPallet.SaveConsignmentPallet(typConsignment, typConnection))
+        Assert.Equal("PT-882", Assert.Single(clsTMS_ConsignmentPallet.GetConsignmentPallets(typConsignment, typConnection).Tables(0).Rows.Cast(Of DataRow)())("PalletTransferNo"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
