@@ -1,0 +1,59 @@
+''' <summary>Records kept about consignments and their manifest lines: the change log with the debtor's reason codes, and the reasons a line was not delivered, on the stand-in database.</summary>
+Public Class ConsignmentRecordsTests
+
+    ''' <summary>A parameter row with its text and number fields; returns its ID.</summary>
+    Private Shared Function AddRule(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, Optional ByVal dNum1 As Decimal = 0, Optional ByVal sText1 As String = "",
+                                    Optional ByVal sText2 As String = "", Optional ByVal sText3 As String = "", Optional ByVal sText4 As String = "", Optional ByVal dNum3 As Decimal = 0) As Long
+        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num1", dNum1}, {"@Num3", dNum3}, {"@Text1", sText1}, {"@Text2", sText2}, {"@Text3", sText3}, {"@Text4", sText4}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [TextField1], [TextField2], [TextField3], [TextField4], [Active]) VALUES (@Param, @Code, @Code, @Num1, @Num3, @Text1, @Text2, @Text3, @Text4, 1)", colParameters))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    <Fact>
+    Public Sub ChangeLogTakesTheMostParticularReasonCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lFieldID As Long = AddRule(typConnection, "CONSIGNMENT_CHANGE_LOG_FIELD", "Status")
+        Dim lDeliveredID As Long = AddRule(typConnection, "TRACKING_STATUS", "DELIVERED")
+        Dim lDamagedID As Long = AddRule(typConnection, "PDA_NOT_DELIVERED_REASON", "DMG")
+        ' The reason codes sent for a consignment's status: in general, for one PDA reason, and for one debtor.
+        AddRule(typConnection, "CONSIGNMENT_CHANGE_LOG_REASON_FIELD", "ANY", lFieldID, "DELIVERED", "", "GEN", "E1")
+        AddRule(typConnection, "CONSIGNMENT_CHANGE_LOG_REASON_FIELD", "PDA", lFieldID, "DELIVERED", "DMG", "PDA", "E2")
+        AddRule(typConnection, "CONSIGNMENT_CHANGE_LOG_REASON_FIELD", "DEBTOR", lFieldID, "DELIVERED", "", "DBT", "E3", 7)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [DebtorID]) VALUES ('CN000001', 7)"))
+        Dim lConsignmentID As Long = dbc.Identity
+
+        Assert.True(clsTMS_ConsignmentChangeLog.InsertTMS_ConsignmentChangeLog(New cls_TMS_ConsignmentChangeLog With {.ConsignmentID = lConsignmentID, .DateUpdated = #3/10/2026 2:30:00 PM#, .StatusID = lDeliveredID, .ReasonID = lDamagedID}, typConnection))
+
+        Dim typLog As cls_TMS_ConsignmentChangeLog = clsTMS_ConsignmentChangeLog.GetTMS_ConsignmentChangeLog(" WHERE CLG.[ConsignmentID] = " & lConsignmentID, typConnection)
+        Assert.Equal("DELIVERED", typLog._ChangedFieldValue)
+        Assert.Equal("DMG", typLog._PDAReasonCode)
+        Assert.Equal(7L, typLog._DebtorID)
+        ' The PDA's reason comes before the debtor's rule, and the debtor's before the general one.
+        Assert.True(clsTMS_ConsignmentChangeLog.GetDebtorReasonCode(typLog, typConnection))
+        Assert.Equal("PDA", typLog._ReasonCode)
+        typLog._PDAReasonCode = ""
+        Assert.True(clsTMS_ConsignmentChangeLog.GetDebtorReasonCode(typLog, typConnection))
+        Assert.Equal("E3", typLog._EventCode)
+        typLog._DebtorID = 0
+        Assert.True(clsTMS_ConsignmentChangeLog.GetDebtorReasonCode(typLog, typConnection))
+        Assert.Equal("GEN", typLog._ReasonCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestLineKeepsWhyItWasNotDelivered()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.False(clsTMSManifestLineNotDeliveredReason.ManifestLineNotDeliveredReason_IsUsed(typConnection))
+        Dim lClosedID As Long = AddRule(typConnection, "PDA_NOT_DELIVERED_REASON", "CLOSED")
+        Assert.True(clsTMSManifestLineNotDeliveredReason.ManifestLineNotDeliveredReason_IsUsed(typConnection))
+
+        Assert.True(clsTMSManifestLineNotDeliveredReason.InsertTMS_ManifestLineNotDeliveredReason(New cls_TMS_ManifestLineNotDeliveredReason With {.ManifestLineID = 12, .ReasonID = lClosedID, .ReasonNote = "Gate locked", .CreatedDateTime = #3/10/2026 4:00:00 PM#}, typConnection, False))
+
+        Dim typReason As cls_TMS_ManifestLineNotDeliveredReason = clsTMSManifestLineNotDeliveredReason.GetTMS_ManifestLineNotDeliveredReason(" WHERE [ManifestLineID] = 12", typConnection)
+        Assert.Equal(lClosedID, typReason.ReasonID)
+        Assert.Equal("Gate locked", typReason.ReasonNote)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
