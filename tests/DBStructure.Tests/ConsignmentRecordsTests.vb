@@ -1,4 +1,4 @@
-''' <summary>Records kept about consignments and their manifest lines: the change log with the debtor's reason codes, and the reasons a line was not delivered, on the stand-in database.</summary>
+''' <summary>Records kept about consignments, manifest lines and vehicles: the change log with the debtor's reason codes, the reasons a line was not delivered, and a vehicle's items for attention, on the stand-in database.</summary>
 Public Class ConsignmentRecordsTests
 
     ''' <summary>A parameter row with its text and number fields; returns its ID.</summary>
@@ -53,6 +53,26 @@ Public Class ConsignmentRecordsTests
         Dim typReason As cls_TMS_ManifestLineNotDeliveredReason = clsTMSManifestLineNotDeliveredReason.GetTMS_ManifestLineNotDeliveredReason(" WHERE [ManifestLineID] = 12", typConnection)
         Assert.Equal(lClosedID, typReason.ReasonID)
         Assert.Equal("Gate locked", typReason.ReasonNote)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub VehiclesItemForAttentionIsCompletedByItsRepairJob()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Item statuses keep their number in NumField1 (0 open, 1 repaired); job status 5 is a finished repair.
+        Dim lOpenID As Long = AddRule(typConnection, "REPAIRS_ITEM_STATUS", "OPEN", 0)
+        Dim lRepairedID As Long = AddRule(typConnection, "REPAIRS_ITEM_STATUS", "REPAIRED", 1)
+        Dim lFinishedID As Long = AddRule(typConnection, "REPAIRS_JOB_STATUS", "FINISHED", 5)
+        Assert.True(clsTMS_ItemForAttention.InsertTMS_ItemForAttention(New cls_TMS_ItemForAttention With {.FleetID = 3, .EnteredDate = #3/2/2026#, .RequiredDate = #3/9/2026#, .ItemDesc = "Brake light", .StatusID = lOpenID}, typConnection))
+        Dim typItem As cls_TMS_ItemForAttention = clsTMS_ItemForAttention.GetTMS_ItemForAttention(" WHERE [FleetID] = 3", typConnection)
+        Assert.Equal("Brake light", typItem.ItemDesc)
+
+        Assert.True(clsTMS_ItemForAttention.UpdateServiceJob(typItem.ID, 41, lFinishedID, #3/5/2026#, typConnection))
+
+        typItem = clsTMS_ItemForAttention.GetTMS_ItemForAttention(typItem.ID, typConnection)
+        Assert.Equal(41L, typItem.JobID)
+        Assert.Equal(lRepairedID, typItem.StatusID)
+        Assert.Equal(#3/5/2026#, typItem.CompletedDate)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
