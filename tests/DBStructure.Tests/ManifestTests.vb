@@ -140,4 +140,108 @@ Public Class ManifestTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DeliveryRunEditedInAnotherLanguageKeepsItsNameAndShowsItsDays()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' A one-week cycle from Monday 2 March 2026 that runs on weekdays.
+        Dim typSetup As New cls_TMS_DelivCycleSetup With {.StartDate = #3/2/2026#, .NumCycleWeeks = 1, .Monday_Valid = DBConnector.YesNoType.Yes, .Tuesday_Valid = DBConnector.YesNoType.Yes,
+            .Wednesday_Valid = DBConnector.YesNoType.Yes, .Thursday_Valid = DBConnector.YesNoType.Yes, .Friday_valid = DBConnector.YesNoType.Yes}
+        Dim typRun As New cls_DeliveryRun With {.Code = "NTH", .Description = "North side"}
+        typRun.DeliveryRunDays.Add(New cls_DeliveryRunDay With {.OffsetDays = 2})
+        typRun.DeliveryRunDays.Add(New cls_DeliveryRunDay With {.OffsetDays = 4})
+        Assert.True(clsDeliveryRun.InsertDeliveryRun(typRun, typConnection))
+
+        ' Edited in the second language: renamed there, and now going on day 1 only.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typRun.Code = "NRD"
+        typRun.Description = "Nordseite"
+        typRun.DeliveryRunDays.Clear()
+        typRun.DeliveryRunDays.Add(New cls_DeliveryRunDay With {.OffsetDays = 1, .StartTime = #3/2/2026 7:30:00 AM#})
+        Assert.True(clsDeliveryRun.UpdateDeliveryRun(typRun, typConnection), typConnection.chlHandler.GetMessageHistory())
+        typRun.Description = "Nord"
+        Assert.True(clsDeliveryRun.UpdateDeliveryRun(typRun, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal("North side", clsDeliveryRun.GetDeliveryRun(typRun.ID, typConnection).Description)
+        Assert.True(clsDeliveryRun_ML.IsExist_DeliveryRun_ML(typRun.ID, 2, typConnection))
+        Dim rTranslation As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable(clsDeliveryRun_ML.GetSQL_DeliveryRun_ML(" WHERE [DeliveryRunID] = " & typRun.ID, typConnection)).Rows.Cast(Of DataRow)())
+        Assert.Equal("Nord", rTranslation("Description"))
+        ' The cycle's schedule marks the one day the run now goes, with its start time.
+        Dim dvGrid As DataView = clsDeliveryRunDay.GetDeliveryRunGridData(typSetup, typRun.ID, typConnection)
+        Assert.Equal(5, dvGrid.Count)
+        Dim rSelected As DataRowView = Assert.Single(dvGrid.Cast(Of DataRowView)().Where(Function(r) CInt(r("Selected")) = DBConnector.YesNoType.Yes))
+        Assert.Equal(1, CInt(rSelected("OffsetDays")))
+        Assert.Equal(#3/2/2026 7:30:00 AM#, CDate(rSelected("StartTime")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestKeepsItsDriversTimesAndExtraCosts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')"))
+        Dim lDepotID As Long = dbc.Identity
+        Dim lHourID As Long = TestDatabase.AddParam(typConnection, "UOM", "HR", 0)
+        Dim typToll As New cls_TMS_ExtraCost With {.Code = "TOLL", .Description = "Road toll", .GLAccountID = 61, .ApplyFuelLevy = DBConnector.YesNoType.Yes}
+        Assert.True(clsExtraCost.InsertTMS_ExtraCost(typToll, typConnection))
+        Dim lTollID As Long = clsExtraCost.GetTMS_ExtraCostID(" WHERE [Code] = 'TOLL'", typConnection)
+        Dim typWait As New cls_TMS_ExtraCost With {.Code = "WAIT", .Description = "Waiting time", .GLAccountID = 62}
+        Assert.True(clsExtraCost.InsertTMS_ExtraCost(typWait, typConnection))
+        Dim lWaitID As Long = clsExtraCost.GetTMS_ExtraCostID(" WHERE [Code] = 'WAIT'", typConnection)
+        Dim typManifest As New cls_TMS_Manifest With {.FromDepotID = lDepotID, .ToDepotID = lDepotID, .FromLocationType = e_LocationType.Depot, .ToLocationType = e_LocationType.Depot}
+        clsTMS_Manifest.PopulateFromDepot(typManifest, typConnection)
+        typManifest.ManifestExtraCosts.Add(New cls_TMS_ManifestExtraCost With {.ChargeID = lTollID, .Description = "M5 toll", .Quantity = 2, .Rate = 7.5, .Total = 15})
+        typManifest.ManifestExtraCosts.Add(New cls_TMS_ManifestExtraCost With {.ChargeID = lWaitID, .UOMID = lHourID, .Description = "Held at dock", .Quantity = 1.5, .Rate = 60, .Total = 90})
+        ' Two drivers, the first one in charge; the times of the run as planned, listed in their row order.
+        For Each sDriver As String In {"Sam Jones", "Ali Khan"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([EmployeeNo], [Name]) VALUES (@Name, @Name)", New Hashtable From {{"@Name", sDriver}}))
+            typManifest.ManifestDriver.Add(New cls_TMS_ManifestDriver With {.DriverID = dbc.Identity, .MainDriver = If(sDriver = "Sam Jones", 1, 0)})
+        Next
+        Dim lLoadID As Long = TestDatabase.AddParam(typConnection, "MANIFEST_TIME_TYPE", "LOAD", 0)
+        Dim lTravelID As Long = TestDatabase.AddParam(typConnection, "MANIFEST_TIME_TYPE", "TRAVEL", 0)
+        typManifest.ManifestTimes.Add(New cls_TMS_ManifestTimes With {.TypeID = lTravelID, .EstStartTime = #3/2/2026 9:00:00 AM#, .EstEndTime = #3/2/2026 1:00:00 PM#, .RowOrder = 2})
+        typManifest.ManifestTimes.Add(New cls_TMS_ManifestTimes With {.TypeID = lLoadID, .EstStartTime = #3/2/2026 8:00:00 AM#, .EstEndTime = #3/2/2026 9:00:00 AM#, .RowOrder = 1})
+
+        Assert.True(clsTMS_Manifest.InsertTMS_Manifest(typManifest, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim lstDrivers As List(Of cls_TMS_ManifestDriver) = clsTMS_ManifestDriver.GetManifestDrivers(typManifest.ID, typConnection)
+        Assert.Equal(2, lstDrivers.Count)
+        Assert.Equal("Sam Jones", clsTMS_ManifestDriver.GetManifestDriver(typManifest.ID, typConnection).Tables(0).Select("MainDriver = 1").Single()("Name"))
+        Assert.Equal({lLoadID, lTravelID}, clsTMS_ManifestTimes.GetAllManifestTimes(typManifest.ID, typConnection).Select(Function(t) t.TypeID).ToArray())
+        Assert.Equal(#3/2/2026 1:00:00 PM#, clsTMS_ManifestTimes.GetAllManifestTimes(typManifest.ID, typConnection)(1).EstEndTime)
+        Dim dtsCosts As DataSet = clsTMS_ManifestExtraCost.GetManifestExtraCosts(typManifest.ID, typConnection)
+        Assert.Equal(2, dtsCosts.Tables(0).Rows.Count)
+        Dim typWaiting As cls_TMS_ManifestExtraCost = clsTMS_ManifestExtraCost.GetTMS_ManifestExtraCost(" WHERE [TMS_ManifestExtraCost].[ChargeID] = " & lWaitID, typConnection)
+        Assert.Equal("WAIT", typWaiting._ChargeCode)
+        Assert.Equal("HR", typWaiting._UOMCode)
+        Assert.Equal(90.0, typWaiting.Total)
+        Assert.Equal(DBConnector.YesNoType.Yes, clsTMS_ManifestExtraCost.GetTMS_ManifestExtraCost(" WHERE [TMS_ManifestExtraCost].[ChargeID] = " & lTollID, typConnection)._ApplyFuelLevy)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub VehicleTypeEditedInAnotherLanguageIsReadInEach()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Names are shown in the user's language (SYS_PREFERENCES LANGCOMBO).
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)"))
+        Assert.True(clsVehicleType.InsertTMS_VehicleType(New cls_TMS_VehicleType With {.Code = "RIGID", .Description = "Rigid truck", .Tyres = 6, .KGCapacity = 8000}, typConnection))
+        Dim typType As cls_TMS_VehicleType = clsVehicleType.GetTMS_VehicleType(" WHERE [Code] = 'RIGID'", typConnection)
+
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typType.Code = "STARR"
+        typType.Description = "Starrer LKW"
+        typType.KGCapacity = 9000
+        Assert.True(clsVehicleType.UpdateTMS_VehicleType(typType, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_TMS_VehicleType = clsVehicleType.GetTMS_VehicleType(typType.ID, typConnection)
+        Assert.Equal("Starrer LKW", typRead.Description)
+        Assert.Equal(9000.0, typRead.KGCapacity)
+        Assert.True(clsVehicleType_ML.IsExist_TMS_VehicleType_ML(typType.ID, 2, typConnection))
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("Rigid truck", clsVehicleType.GetTMS_VehicleType(typType.ID, typConnection).Description)
+        Assert.True(clsVehicleType.IsExist_TMS_VehicleType("RIGID", 0, typConnection))
+        Assert.False(clsVehicleType.IsExist_TMS_VehicleType("RIGID", typType.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
