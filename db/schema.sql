@@ -7925,7 +7925,8 @@ CREATE TABLE [WMS_StockSnapshotPrincipal] (
     [TotalDGPalletsActual] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [TotalNonDGPalletsCalc] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [TotalNonDGPalletsActual] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [ReceiverID] INT NOT NULL DEFAULT 0
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [WMS_StockSnapshotDetail] (

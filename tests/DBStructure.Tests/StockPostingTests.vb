@@ -122,4 +122,39 @@ Public Class StockPostingTests
         Assert.Equal(typSnapshot.ID, clsStockSnapshot.GetSnapshotID(2, 4, New Date(2024, 3, 3), typConnection))
     End Sub
 
+    <Fact>
+    Public Sub AStoragePeriodsSnapshotRollsEachBinBackThroughLaterMovementsAndCountsItsPallets()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPalletUOMID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PALLET", 1)
+        Dim lVirtualID As Long = TestDatabase.AddParam(typConnection, "STORAGE_CALC_TYPE", "VIRTUAL", eStorageCalcType.VirtualPalletByProductBin)
+        Dim lPrincipalID, lProductID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([StorageCalcMethodID]) VALUES (@MethodID)", New Hashtable From {{"@MethodID", lVirtualID}}))
+            lPrincipalID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES ('RICE', 'Rice', 5)"))
+            lProductID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (2, 'A-08', 'Aisle A')"))
+            Dim colStock As New Hashtable From {{"@ProductID", lProductID}, {"@PrincipalID", lPrincipalID}, {"@BinID", .Identity}, {"@UOMID", lPalletUOMID}, {"@In", New Date(2024, 3, 1)}, {"@After", New Date(2024, 3, 5)}}
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 32.5)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (@PrincipalID, 2, @ProductID, @BinID, '', 170)", colStock))
+            ' 20 came in after the snapshot's date; 10 went out the day after the period's first day.
+            Assert.True(.ExecSQL("INSERT INTO [WMS_StockTransaction] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [Qty], [DocumentDate], [TransactionType]) VALUES (@PrincipalID, 2, @ProductID, @BinID, '', 20, @After, 1)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_StockTransaction] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [Qty], [DocumentDate], [TransactionType]) VALUES (@PrincipalID, 2, @ProductID, @BinID, '', -10, @In, @Despatch)", New Hashtable(colStock) From {{"@Despatch", CInt(StockTransType.STOCKDESPATCH)}}))
+        End With
+        Dim typSnapshot As New cls_WMS_StockSnapshot With {.PrincipalID = lPrincipalID, .WarehouseID = 2, .EffectiveDate = New Date(2024, 3, 3)}
+        Assert.True(clsStockSnapshot.PopulatePalletUOMID(typConnection))
+        Assert.True(clsStockSnapshot.InsertSnapshot(typSnapshot, typConnection))
+
+        Dim clsSnapshot As New clsStockSnapshot
+        Dim lstShown As New List(Of String)
+        AddHandler clsSnapshot.ShowErrorMessage, Sub(sender, e) lstShown.Add(e.ErrorMessage & " " & String.Join(", ", e.Arguments))
+        Assert.True(clsSnapshot.CreateSnapshotDetailsByReceiptDate(typSnapshot.ID, clsPrincipal.GetPrincipal(typConnection, lPrincipalID), 2, typSnapshot.EffectiveDate, False, False, typConnection, False, False, New clsDefaultValueVar(typConnection, "STORAGE")),
+                    typConnection.chlHandler.GetMessageHistory() & String.Join(vbNewLine, lstShown) & typConnection.dbcConnector.GetErrorException?.Message)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory() & String.Join(vbNewLine, lstShown))
+        Dim rowDetail As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [SOHQty], [DespatchSOHQty], [CalcPallets], [DespatchPallets] FROM [WMS_StockSnapshotDetail]").Tables(0).Rows.Cast(Of DataRow).Single()
+        ' 170 now, less the 20 received since, and the 10 despatched within the week put back: 160 held, 4.92 pallets of 32.5.
+        Assert.Equal({160D, 10D, 4.92D, 0.31D}, {CDec(rowDetail(0)), CDec(rowDetail(1)), CDec(rowDetail(2)), CDec(rowDetail(3))})
+    End Sub
+
 End Class
