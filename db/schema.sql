@@ -8976,6 +8976,74 @@ SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID],
  LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
  ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and week')
 GO
+-- Warehouse service charges and credits: a principal's charge document (numbered by SERVICE_CHARGE) and its
+-- priced lines, the credits against them, which invoicing links to its invoice (InvoiceID, StatusID).
+CREATE TABLE [WMS_ServiceCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeNo] NVARCHAR(20) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(50) NULL,
+    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Generated] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ServiceChargeLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ServiceCredit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ServiceCreditLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceCreditID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
+)
+GO
+-- A principal's charging units for customer and stock orders, by warehouse and product group (0 for any).
+CREATE TABLE [WMS_PrincipalDefault] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [CustOrderChargingUOM] INT NOT NULL DEFAULT 0,
+    [StockOrderChargingUOM] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
 -- Aged trial balances (clsDebtorTransaction.GetAgeings and GetAgeingsFull, clsCreditorTransaction.GetAgeings): each

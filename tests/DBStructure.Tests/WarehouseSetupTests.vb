@@ -1,4 +1,4 @@
-''' <summary>Warehouse set-up and records on the stand-in database: default areas, locked products, the cycle count setup, document batches, receipt transactions, a stock order's e-mail.</summary>
+''' <summary>Warehouse set-up and records on the stand-in database: default areas, locked products, the cycle count setup, document batches, receipt transactions, a stock order's e-mail, service charges, principals' charging defaults.</summary>
 Public Class WarehouseSetupTests
 
     <Fact>
@@ -94,6 +94,36 @@ Public Class WarehouseSetupTests
         Assert.Equal("3", typConnection.dbcConnector.GetDataSet("SELECT [RefID] FROM [EmailLogLines]").Tables(0).Rows.Cast(Of DataRow).Single()(0).ToString)
         ' The one message kept is the notice naming the address the order goes to.
         Assert.Equal("frmInvoiceListing_8: stores@example.test", Text.RegularExpressions.Regex.Replace(typConnection.chlHandler.GetMessageHistory(), "^\d{4}-\d\d-\d\d \S+ ", "", Text.RegularExpressions.RegexOptions.Multiline))
+    End Sub
+
+    <Fact>
+    Public Sub AServiceChargeIsNumberedAndReadBackWithItsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "SERVICE_CHARGE", "WMS_ServiceCharge", "ServiceChargeNo", "SC")
+        Dim lHandlingID As Long = TestDatabase.AddParam(typConnection, "CHARGE_TYPE", "HANDLING", 1)
+        Dim typCharge As New cls_WMS_ServiceCharge With {.PrincipalID = 4, .WarehouseID = 2, .ChargeDate = New Date(2024, 3, 3), .SubTotal = 30, .ChargeTotal = 33, .Tax = 3,
+            .ServiceChargeLines = {New cls_WMS_ServiceChargeLine With {.ChargeTypeID = lHandlingID, .ChargeQuantity = 3, .ChargeRate = 10, .LineTotal = 30, .Tax = 3, .Notes = "Pallets in"}}}
+
+        Assert.Equal("SC0001", clsServiceCharge.InsertWMS_ServiceCharge(typCharge, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+
+        Dim typRead As cls_WMS_ServiceCharge = clsServiceCharge.GetWMS_ServiceCharge(typCharge.ID, typConnection, True)
+        Assert.Equal({"SC0001", "33"}, {typRead.ServiceChargeNo, CStr(typRead.ChargeTotal)})
+        Dim typLine As cls_WMS_ServiceChargeLine = typRead.ServiceChargeLines.Single()
+        Assert.Equal({"HANDLING", "30", "Pallets in"}, {typLine._ChargeTypeCode, CStr(typLine.LineTotal), typLine.Notes})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APrincipalsOwnChargingDefaultComesBeforeTheDefaultForAll()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPalletID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PALLET", 1)
+        Dim lCartonID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "CARTON", 2)
+        Assert.True(clsPrincipalDefault.InsertWMS_PrincipalDefault(New cls_PrincipalDefault With {.CustOrderChargingUOM = lCartonID}, typConnection))
+        Assert.True(clsPrincipalDefault.InsertWMS_PrincipalDefault(New cls_PrincipalDefault With {.PrincipalID = 12, .CustOrderChargingUOM = lPalletID}, typConnection))
+
+        Assert.Equal("PALLET", clsPrincipalDefault.GetPrincipalDefault(12, 3, 5, typConnection)._CO_ChargingUOMCode)
+        Assert.Equal("CARTON", clsPrincipalDefault.GetPrincipalDefault(7, 3, 5, typConnection)._CO_ChargingUOMCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
