@@ -1,4 +1,4 @@
-''' <summary>Warehouse set-up and records on the stand-in database: default areas, locked products, the cycle count setup, document batches, receipt transactions, a stock order's e-mail, service charges, principals' charging defaults.</summary>
+''' <summary>Warehouse set-up and records on the stand-in database: default areas, locked products, the cycle count setup, document batches, receipt transactions, a stock order's e-mail and its PDF, service charges, principals' charging defaults.</summary>
 Public Class WarehouseSetupTests
 
     <Fact>
@@ -123,6 +123,33 @@ Public Class WarehouseSetupTests
 
         Assert.Equal("PALLET", clsPrincipalDefault.GetPrincipalDefault(12, 3, 5, typConnection)._CO_ChargingUOMCode)
         Assert.Equal("CARTON", clsPrincipalDefault.GetPrincipalDefault(7, 3, 5, typConnection)._CO_ChargingUOMCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrderPrintsToPdf()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        ' The printing reads dates through the handler's multilingual processor, which the suite's programs set.
+        typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
+        Dim typCompany As New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .ABN = "12 345 678 901"}
+        typCompany.PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(typCompany, typConnection))
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim colSections As New Dictionary(Of String, String) From {
+            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Stock order %OrderNo%</LABEL></HEADER>"},
+            {"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}}
+        For Each kvp In colSections
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('STOCK_ORDER_PRINT_FORMAT', @Code, @Code, @Section, 10, GETDATE())", New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}}))
+        Next
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = 2, .OrderDate = Today, .StockOrderLines = {}}
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+
+        Assert.True(clsStockOrderPrint.PrintStockOrderToPDF(typConnection, typOrder.ID, sFolder, "SO0001.pdf"), typConnection.chlHandler.GetMessageHistory() & Print_Preview.PrintPreview.ErrorException?.ToString)
+
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.True(File.Exists(sFolder & "SO0001.pdf"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
