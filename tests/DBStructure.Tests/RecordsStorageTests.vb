@@ -42,6 +42,11 @@ Public Class RecordsStorageTests
         Assert.Equal(2, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RMS_StorageUnitLines] WHERE [StorageUnitID] = " & typUnit.ID).Tables(0).Rows.Count)
         Assert.True(clsRMS_StorageUnit.IsExist_StorageUnit("MOB1", 0, typConnection))
         Assert.False(clsRMS_StorageUnit.IsExist_StorageUnit("MOB1", typUnit.ID, typConnection))
+        ' The first carriage's bins are handed to the second.
+        Dim lCarriageIDs() As Long = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RMS_StorageUnitLines] ORDER BY [CarriageNo]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [RMS_CarriageID]) VALUES (2, 'M-01', @CarriageID)", New Hashtable From {{"@CarriageID", lCarriageIDs(0)}}))
+        Assert.True(clsRMS_StorageUnitLines.MoveBinLocations(lCarriageIDs(0), lCarriageIDs(1), typConnection))
+        Assert.Equal(lCarriageIDs(1), CLng(typConnection.dbcConnector.GetDataSet("SELECT [RMS_CarriageID] FROM [WMS_BinLocation]").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
