@@ -8977,7 +8977,8 @@ SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID],
  ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and week')
 GO
 -- Warehouse service charges and credits: a principal's charge document (numbered by SERVICE_CHARGE) and its
--- priced lines, the credits against them, which invoicing links to its invoice (InvoiceID, StatusID).
+-- priced lines, the credits against them, which invoicing links to its invoice (InvoiceID, StatusID). Their lines'
+-- rates and totals are typed as the customer and stock order lines' are, with which the warehouse invoice merges them.
 CREATE TABLE [WMS_ServiceCharge] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [ServiceChargeNo] NVARCHAR(20) NULL,
@@ -9003,10 +9004,10 @@ CREATE TABLE [WMS_ServiceChargeLine] (
     [ChargeTypeID] INT NOT NULL DEFAULT 0,
     [ProductGroupID] INT NOT NULL DEFAULT 0,
     [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
-    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [UOMID] INT NOT NULL DEFAULT 0,
     [TaxID] INT NOT NULL DEFAULT 0,
-    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [Tax] FLOAT NOT NULL DEFAULT 0,
     [ChargeZoneID] INT NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL,
@@ -9024,8 +9025,8 @@ CREATE TABLE [WMS_ServiceCreditLine] (
     [ServiceCreditID] INT NOT NULL DEFAULT 0,
     [ChargeTypeID] INT NOT NULL DEFAULT 0,
     [ChargeZoneID] INT NOT NULL DEFAULT 0,
-    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
-    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL
 )
 GO
