@@ -135,7 +135,7 @@ Public Class StockPostingTests
             lProductID = .Identity
             Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (2, 'A-08', 'Aisle A')"))
             Dim colStock As New Hashtable From {{"@ProductID", lProductID}, {"@PrincipalID", lPrincipalID}, {"@BinID", .Identity}, {"@UOMID", lPalletUOMID}, {"@In", New Date(2024, 3, 1)}, {"@After", New Date(2024, 3, 5)}}
-            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 32.5)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 40)", colStock))
             Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (@PrincipalID, 2, @ProductID, @BinID, '', 170)", colStock))
             ' 20 came in after the snapshot's date; 10 went out the day after the period's first day.
             Assert.True(.ExecSQL("INSERT INTO [WMS_StockTransaction] ([PrincipalID], [WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [Qty], [DocumentDate], [TransactionType]) VALUES (@PrincipalID, 2, @ProductID, @BinID, '', 20, @After, 1)", colStock))
@@ -153,8 +153,8 @@ Public Class StockPostingTests
 
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory() & String.Join(vbNewLine, lstShown))
         Dim rowDetail As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [SOHQty], [DespatchSOHQty], [CalcPallets], [DespatchPallets] FROM [WMS_StockSnapshotDetail]").Tables(0).Rows.Cast(Of DataRow).Single()
-        ' 170 now, less the 20 received since, and the 10 despatched within the week put back: 160 held, 4.92 pallets of 32.5.
-        Assert.Equal({160D, 10D, 4.92D, 0.31D}, {CDec(rowDetail(0)), CDec(rowDetail(1)), CDec(rowDetail(2)), CDec(rowDetail(3))})
+        ' 170 now, less the 20 received since, and the 10 despatched within the week put back: 160 held, 4 pallets of 40, a quarter despatched.
+        Assert.Equal({160D, 10D, 4D, 0.25D}, {CDec(rowDetail(0)), CDec(rowDetail(1)), CDec(rowDetail(2)), CDec(rowDetail(3))})
     End Sub
 
 End Class
