@@ -8479,7 +8479,9 @@ CREATE TABLE [GLMatrixDetail] (
     [AccountID] INT NOT NULL DEFAULT 0,
     [LocationID] INT NOT NULL DEFAULT 0,
     [Active] INT NOT NULL DEFAULT 0,
-    [CostCentreID] INT NOT NULL DEFAULT 0
+    [CostCentreID] INT NOT NULL DEFAULT 0,
+    [Detail] DATETIME NULL,
+    [EndDate] DATETIME NULL
 )
 GO
 -- GL budgets and movements: the budget per year, account and location; the movement and budget per period

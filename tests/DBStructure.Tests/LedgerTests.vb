@@ -239,7 +239,7 @@ Public Class LedgerTests
     End Sub
 
     <Fact>
-    Public Sub GLMatrixFindsTheAccountAndLocationSetForAWarehouse()
+    Public Sub GLMatrixFindsAndListsTheAccountAndLocationSetForAWarehouse()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lLocationID As Long = AddLocation(typConnection, "MEL")
         Dim lStockID As Long = AddGLAccount(typConnection, "1300")
@@ -265,6 +265,10 @@ Public Class LedgerTests
         typSearch = New cls_GLMatrixHeader With {.GLMatrixCodeID = lMatrixNameID, .GLMatrixTableTypeID_1 = lWarehouseTableID, .GLMatrixTableID_1 = 5}
         typSearch.GLMatrixDetail = New cls_GLMatrixDetail With {.AccountID = -1, .LocationID = -1, .CostCentreID = -1}
         Assert.Equal(0L, clsGLMatrix.GetGLMatrix(typSearch, typConnection).ID)
+        ' The matrix screen lists the names and warehouse 4's entries.
+        Assert.Equal("STOCK", CStr(Assert.Single(clsGLMatrix_Listing.GetGLMatrixNameListing(True, typConnection).Tables(0).Rows)("Code")))
+        Dim rowEntry As DataRow = Assert.Single(clsGLMatrix_Listing.GetDetailListing(lWarehouseTableID, 4, lMatrixNameID, -1, False, typConnection).Tables(0).Rows)
+        Assert.Equal(lStockID, CLng(rowEntry("AccountID")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
