@@ -1,5 +1,5 @@
 ' Stands in for SQL Server's built-in functions that SQLite lacks (GETDATE, SYSDATETIMEOFFSET, DATEADD,
-' DATEDIFF, DATEPART, YEAR, MONTH, DAY, LEN, CONVERT, RIGHT, STUFF, DATALENGTH, SERVERPROPERTY, REGEXP for LIKE
+' DATEDIFF, DATEPART, YEAR, MONTH, DAY, LEN, CONVERT, RIGHT, STUFF, DATALENGTH, SERVERPROPERTY, OBJECTPROPERTY, STRING_AGG, REGEXP for LIKE
 ' with [ ] classes, RAISERROR), added to SQLite as functions of the same name, and for what the stand-in's
 ' rewriting calls: the database's functions (TSQL_CALL, TSQL_TABLE), variables set row by row (TSQL_SETVAR,
 ' TSQL_GETVAR) and + where the batch doesn't show text or numbers (TSQL_ADD). Dates travel as ISO text, as
@@ -29,6 +29,8 @@ Friend Module TSqlDates
         ' A time alone (e.g. from style 8) is that time on SQL Server's day 0, 1900-01-01.
         Dim ts As TimeSpan
         If sValue.Contains(":") AndAlso TimeSpan.TryParse(sValue, CultureInfo.InvariantCulture, ts) Then Return New DateTime(1900, 1, 1).Add(ts)
+        ' 'yyyyMMdd': SQL Server's unseparated date, read so whatever the language.
+        If sValue.Length = 8 AndAlso sValue.All(AddressOf Char.IsDigit) Then Return DateTime.ParseExact(sValue, "yyyyMMdd", CultureInfo.InvariantCulture)
         Return DateTime.Parse(sValue, CultureInfo.InvariantCulture)
     End Function
 
@@ -158,6 +160,8 @@ Public Class TSqlConvert
                 Return ToDate(oValue, iStyle).ToString(DateFormat, CultureInfo.InvariantCulture)
             Case "date"
                 Return ToDate(oValue, iStyle).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+            Case "time"
+                Return ToDate(oValue, iStyle).ToString("HH:mm:ss.fffffff", CultureInfo.InvariantCulture)
             Case "datetimeoffset"
                 Dim dto As DateTimeOffset = DateTimeOffset.Parse(Convert.ToString(oValue, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture)
                 Return dto.ToString("yyyy-MM-dd HH:mm:ss.fff zzz", CultureInfo.InvariantCulture)
@@ -169,6 +173,7 @@ Public Class TSqlConvert
     Private Shared Function DateStyleFormat(iStyle As Integer) As String
         Select Case iStyle
             Case 101 : Return "MM/dd/yyyy"
+            Case 102 : Return "yyyy.MM.dd"
             Case 103 : Return "dd/MM/yyyy"
             Case 104 : Return "dd.MM.yyyy"
             Case 105 : Return "dd-MM-yyyy"
@@ -256,6 +261,37 @@ Public Class TSqlRaisError
             Return New Exception(sb.ToString())
         End If
         Return DBNull.Value
+    End Function
+End Class
+
+''' <summary>
+''' TSQL_ASDATEOF(column, text): SQL Server compares a datetime column with text as dates, reading the text as a
+''' date; so where the column's value is a date (ISO text, as the stand-in keeps dates), the text in the form of
+''' one; else the text as it is.
+''' </summary>
+<SqliteFunction(Name:="TSQL_ASDATEOF", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlAsDateOf
+    Inherits SqliteFunction
+    Private Shared ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^\d{4}-\d{2}-\d{2}( \d{2}:\d{2}(:\d{2}(\.\d+)?)?)?$")
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(1)) OrElse Not TypeOf args(0) Is String OrElse Not _rgxIsoDate.IsMatch(CStr(args(0))) Then Return args(1)
+        Try
+            Return ToDate(args(1)).ToString(DateFormat, CultureInfo.InvariantCulture)
+        Catch ex As FormatException
+            Return args(1)
+        End Try
+    End Function
+End Class
+
+''' <summary>OBJECTPROPERTY(id, 'IsMSShipped'): 0, for no object of the database came with SQL Server.</summary>
+<SqliteFunction(Name:="OBJECTPROPERTY", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlObjectProperty
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(0)) Then Return DBNull.Value
+        If String.Equals(Convert.ToString(args(1)), "IsMSShipped", StringComparison.OrdinalIgnoreCase) Then Return 0L
+        Return New NotSupportedException("The stand-in's OBJECTPROPERTY knows IsMSShipped only, not " & Convert.ToString(args(1)) & ".")
     End Function
 End Class
 
@@ -498,5 +534,43 @@ Public Class TSqlServerProperty
             Case "servername", "machinename", "computernamephysicalnetbios" : Return Environment.MachineName
             Case Else : Return DBNull.Value
         End Select
+    End Function
+End Class
+
+''' <summary>
+''' TSQL_STRING_AGG(value, separator, directions, key, ...): T-SQL's STRING_AGG(value, separator) [WITHIN GROUP
+''' (ORDER BY key [DESC], ...)], which the rewriting of the batch gives (directions: one A or D a key). The group's
+''' values that are not NULL, as text joined by the separator in the keys' order (NULLs first, as SQL Server sorts
+''' them); NULL where there are none.
+''' </summary>
+<SqliteFunction(Name:="TSQL_STRING_AGG", Arguments:=-1, FuncType:=FunctionType.Aggregate)>
+Public Class TSqlStringAgg
+    Inherits SqliteFunction
+
+    Public Overrides Sub [Step](args() As Object, stepNumber As Integer, ByRef contextData As Object)
+        If contextData Is Nothing Then contextData = New List(Of Object())
+        If Not IsNull(args(0)) Then CType(contextData, List(Of Object())).Add(CType(args.Clone(), Object()))
+    End Sub
+
+    Public Overrides Function Final(contextData As Object) As Object
+        Dim lstRows = TryCast(contextData, List(Of Object()))
+        If lstRows Is Nothing OrElse lstRows.Count = 0 Then Return DBNull.Value
+        Dim sDirections As String = Convert.ToString(lstRows(0)(2), CultureInfo.InvariantCulture)
+        Dim lstOrdered = lstRows.Select(Function(aoRow, iRow) New With {aoRow, iRow}).ToList()
+        lstOrdered.Sort(Function(a, b)
+                            For k As Integer = 0 To sDirections.Length - 1
+                                Dim iCompare As Integer = CompareKeys(a.aoRow(3 + k), b.aoRow(3 + k))
+                                If iCompare <> 0 Then Return If(sDirections(k) = "D"c, -iCompare, iCompare)
+                            Next
+                            Return a.iRow.CompareTo(b.iRow)
+                        End Function)
+        Return String.Join(Convert.ToString(lstRows(0)(1), CultureInfo.InvariantCulture),
+                           lstOrdered.Select(Function(x) Convert.ToString(x.aoRow(0), CultureInfo.InvariantCulture)))
+    End Function
+
+    Private Shared Function CompareKeys(o1 As Object, o2 As Object) As Integer
+        If IsNull(o1) OrElse IsNull(o2) Then Return If(IsNull(o1), 0, 1) - If(IsNull(o2), 0, 1)
+        If TypeOf o1 Is String OrElse TypeOf o2 Is String Then Return String.Compare(Convert.ToString(o1, CultureInfo.InvariantCulture), Convert.ToString(o2, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)
+        Return Convert.ToDouble(o1, CultureInfo.InvariantCulture).CompareTo(Convert.ToDouble(o2, CultureInfo.InvariantCulture))
     End Function
 End Class

@@ -122,14 +122,28 @@ Public Class MfgJobTests
         Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        ' The job is made from the frame's bill of materials and its routing.
+        Dim typBOM As New cls_MFG_BOM With {.Name = "FRAME", .ProductID = lFrame, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lFrame, .Quantity = 1, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        Dim typRouting As New cls_MFG_RoutingDetail With {.BOMID = typBOM.ID, .BatchSize = 1, .BudgetHours = 3}
+        typRouting.OperationLines = {New cls_MFG_RoutingOperation With {.OperationNo = 10, .OperationDesc = "Cut", .ProductID = lTube, .Quantity = 4, .FabricationHours = 2}}
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typRouting, typConnection))
         Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        typJob.BOMID = typBOM.ID
+        typJob.RoutingID = typRouting.ID
         Dim clsJob As New clsMFGJob(typConnection)
         Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
 
-        Dim typRead As cls_MFG_Job = clsJob.GetMFG_Job(typJob.ID, True)
+        Dim typRead As cls_MFG_Job = clsJob.GetMFG_Job(typJob.ID)
 
         Assert.Equal("JOB-1", typRead.JobNumber)
         Assert.Equal(#3/5/2027#, typRead.ScheduledFinishDate)
+        ' With its process, its bill of materials and its routing; the first process is named after the bill.
+        Assert.Equal({lTube}, typRead.Processes.Select(Function(p) p.ProductID).ToArray)
+        Assert.Equal(typBOM.ID, typRead.BOMDetails.ID)
+        Assert.Equal(3.0, CDbl(typRead.RoutingDetails.BudgetHours))
+        Assert.Equal("FRAME", typRead.Processes(0)._Description)
         ' The job's scrap, completion and variance lines (each naming its employee) read empty.
         Assert.Equal(0, New clsMFGJobScrap(typConnection).GetMFG_JobScrapLines(typJob.ID).Tables(0).Rows.Count)
         Assert.Equal(0, New clsMFGJobCompleteLine(typConnection).GetMFG_JobCompleteLines(typJob.ID).Tables(0).Rows.Count)
@@ -152,6 +166,121 @@ Public Class MfgJobTests
         Assert.Equal(11L, lstColours(0).ProductColourObjectID)
         Assert.Equal(21L, lstColours(0).ChangeToProductColourID)
         Assert.Equal(0, clsMFGJobProductColour.GetMFG_JobSummaryColour_list(6, False, typConnection).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PickJobOfAnMfgJobIsNumberedAfterItAndReadWithItsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Dim typPick As New cls_MFG_PickJob With {.JobID = typJob.ID, ._JobNumber = typJob.JobNumber, .WarehouseID = 3, .PickDate = #3/2/2027#, .PickQty = 10,
+                                              .StatusID = CLng(clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection))}
+        typPick.PickJobLines.Add(New cls_MFG_PickJobLine With {.LineNumber = "1", .ProductID = lTube, .Quantity = 40, .SOHQuantity = 40})
+        Dim clsPick As New clsPickJob(typConnection)
+
+        Assert.True(clsPick.InsertMFG_PickJob(typPick, False, False, typConnection))
+
+        Dim typRead As cls_MFG_PickJob = clsPick.GetMFG_PickJob(typPick.ID)
+        Assert.StartsWith("JOB-1-", typRead.PickNumber)
+        Assert.True(clsPickJobLine.PopulatePickJobLines(typRead, typConnection))
+        Assert.Equal(1, typRead.PickJobLines.Count)
+        Assert.Equal(40.0, typRead.PickJobLines(0).Quantity)
+        Assert.Equal("TUBE", typRead.PickJobLines(0)._ProductCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SavedJobKeepsItsUsedPartsAndVariancesAndReplacesThemOnTheNextSave()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim lSteelTube As Long = SeedProduct(typConnection, "STEELTUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        ' 4 tubes of lot T1 picked and used; the tube is swapped for the steel one on 4 of them.
+        typJob.CompletionPartsUsed.Add(New cls_MFG_JobPartsUsed With {.ProductID = lTube, .SerialBatch = "T1", .PickedQty = 4, .UsedQty = 4})
+        typJob.VarianceLines = {New cls_MFG_JobVariance With {.ProductID = lTube, .NewProductID = lSteelTube, .Quantity = 4, .NewQuantity = 4, .DateChanged = #3/2/2027#}}
+        Dim clsJob As New clsMFGJob(typConnection)
+
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+
+        Dim dtUsed As DataTable = New clsMFGJobPartsUsed(typConnection).GetJobPartsUsed(typJob.ID).Tables(0)
+        Assert.Equal(1, dtUsed.Rows.Count)
+        Assert.Equal("T1", dtUsed.Rows(0)("SerialBatch").ToString)
+        Dim clsVariance As New clsMFGJobVariance(typConnection)
+        Dim typRead As New cls_MFG_Job With {.ID = typJob.ID}
+        clsVariance.PopulateVarianceLines(typRead)
+        Assert.Equal(1, typRead.VarianceLines.Length)
+        Assert.Equal(lSteelTube, typRead.VarianceLines(0).NewProductID)
+        ' Saved again with the variance now on 2 tubes: the old line goes.
+        typJob.VarianceLines(0).Quantity = 2
+        typJob.VarianceLines(0).NewQuantity = 2
+        Assert.True(clsVariance.SaveVariances(typJob))
+        Assert.Equal({2.0}, clsVariance.GetMFG_JobVariances(typJob.ID).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("Quantity"))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OffsiteOperationKeepsItsExternalMovementsAcrossTheSave()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        ' The tubes are galvanised off site (operation 5 as the screen numbers it): 1 ready to go, 2 there now.
+        typJob.OperationLines = {typJob.OperationLines(0),
+                                 New cls_MFG_JobOperation With {.ID = 5, .OperationNo = 20, .OperationDesc = "Galvanise", .ProductID = lTube, .Quantity = 4, ._Offsite = YesNoType.Yes}}
+        typJob.ExternalMovementLines = {New cls_MFG_JobExtMovement With {.OperationID = 5, .ReadyQty = 1, .OffsiteQty = 2, .DateRequired = #3/3/2027#}}
+        Dim clsJob As New clsMFGJob(typConnection)
+
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+
+        Dim typRead As New cls_MFG_Job With {.ID = typJob.ID}
+        Call New clsMFGJobExtMovement(typConnection).PopulateExtMovementLines(typRead)
+        Assert.Equal(1, typRead.ExternalMovementLines.Length)
+        ' The movement now points at the saved galvanising operation; one tube is still to be sent.
+        Dim dtvMovements As DataView = New clsMFGJobExtMovement(typConnection).GetMFGJobExtMovements(typJob.ID)
+        Assert.Equal("Galvanise", dtvMovements(0)("OperationDesc").ToString)
+        Assert.Equal(1.0, CDbl(dtvMovements(0)("PendingQty")))
+        Assert.Equal(#3/3/2027#, typRead.ExternalMovementLines(0).DateRequired)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledPickJobOfAnMfgJobReleasesTheBinsItReserved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
+        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', 3)"))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 3, 'T1', @BinID, 100)",
+                                                       New Hashtable From {{"@ProductID", lTube}, {"@BinID", lBinID}}))
+        Dim lBatchBinID As Long = typConnection.dbcConnector.Identity
+        Dim typPick As New cls_MFG_PickJob With {.JobID = typJob.ID, ._JobNumber = typJob.JobNumber, .WarehouseID = 3, .PickDate = #3/2/2027#, .PickQty = 10,
+                                              .StatusID = CLng(clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection))}
+        ' The tubes are picked in packs of 4.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, 9, 4)", New Hashtable From {{"@ProductID", lTube}}))
+        typPick.PickJobLines.Add(New cls_MFG_PickJobLine With {.LineNumber = "1", .ProductID = lTube, .ProductUOMID = typConnection.dbcConnector.Identity, .Quantity = 10, .SOHQuantity = 40, ._UOMConvQty = 4})
+        typPick.PickJobLines(0).BatchBinLines.Add(New cls_MFG_PickJobBatchBin With {.ProductID = lTube, .SerialBatch = "T1", .BinLocationID = lBinID, .ProdWHBatchBinID = lBatchBinID, .Quantity = 10})
+        Dim clsPick As New clsPickJob(typConnection)
+        Assert.True(clsPick.InsertMFG_PickJob(typPick, False, False, typConnection))
+        Dim ReservedQty = Function() CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0))
+        Assert.Equal(40D, ReservedQty())
+
+        Assert.True(clsPick.CancelPickJob(typPick.ID, typConnection))
+
+        Assert.Equal(0D, ReservedQty())
+        Assert.Equal(0L, clsPick.GetMFG_PickJob(typPick.ID).ID)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [MFG_PickJobBatchBin] WHERE [PickJobID] = " & typPick.ID).Tables(0).Rows.Count)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

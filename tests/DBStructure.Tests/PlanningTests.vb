@@ -122,4 +122,92 @@ Public Class PlanningTests
         Assert.Equal(0D, clsBatchPlanning.GetMultipleOfDifference(1234, 0, typConnection))
     End Sub
 
+    <Fact>
+    Public Sub PlanOnTheSameShiftDayIsMergedAndReadWithItsShiftStart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lCardID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
+        Dim typPlan As New cls_FML_BatchCardPlan With {.BatchCardID = lCardID, .WarehouseID = 3, .WorkCentreID = lWorkCentreID, .ShiftID = lShiftID,
+                                                      .BatchDateTime = #1/4/2027 8:00:00 AM#, .ShiftStartDate = #1/4/2027#, .DurationHours = 2, .Quantity = 200}
+        Assert.True(clsBatchCardPlan.InsertOrMergeFML_BatchCardPlan(typPlan, typConnection))
+
+        ' A second plan the same day on the same shift adds to the first.
+        Assert.True(clsBatchCardPlan.InsertOrMergeFML_BatchCardPlan(New cls_FML_BatchCardPlan With {.BatchCardID = lCardID, .WarehouseID = 3, .WorkCentreID = lWorkCentreID, .ShiftID = lShiftID,
+                                                                                                     .BatchDateTime = #1/4/2027 1:00:00 PM#, .ShiftStartDate = #1/4/2027#, .DurationHours = 1, .Quantity = 100}, typConnection))
+
+        Dim lstPlans As List(Of cls_FML_BatchCardPlan) = clsBatchCardPlan.GetFML_BatchCardPlans(lCardID, typConnection)
+        Assert.Equal(1, lstPlans.Count)
+        Assert.Equal(300.0, lstPlans(0).Quantity)
+        Assert.Equal(3.0, lstPlans(0).DurationHours)
+        ' The shift start is the shift's start time on that day.
+        Assert.Equal(#1/4/2027 8:00:00 AM#, lstPlans(0).ShiftStartDate)
+        Assert.True(clsBatchCardPlan.ExistFML_BatchCardPlan(typPlan, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SubBatchIsDueWhenItsParentIsScheduledToStart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_MasterBatch] ([BatchNumber], [ScheduleDueDate]) VALUES ('M0001', '2027-01-20T00:00:00')"))
+        Dim lMasterID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCard] ([BatchNumber], [MasterBatchID], [ScheduledDate]) VALUES ('B0001', @MasterID, '2027-01-11T08:00:00')", New Hashtable From {{"@MasterID", lMasterID}}))
+        Dim lParentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCard] ([BatchNumber], [MasterBatchID], [ParentBatchCardID], [TopMostBatchCardID]) VALUES ('B0002', @MasterID, @ParentID, @ParentID)",
+                                New Hashtable From {{"@MasterID", lMasterID}, {"@ParentID", lParentID}}))
+        Dim lChildID As Long = dbc.Identity
+
+        Assert.True(clsBatchCardPlan.UpdateBatchCardWithEstimatedDueDate(typConnection, lParentID))
+
+        Assert.Equal(#1/11/2027 8:00:00 AM#, CDate(dbc.GetDataSet("SELECT [EstDueDate] FROM [FML_BatchCard] WHERE [ID] = " & lChildID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ShiftPlanIsLaidBackToBackFromTheShiftStart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lFirstID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_Formula] ([Code], [ProductID]) VALUES ('F1', (SELECT [ProductID] FROM [FML_BatchCard] WHERE [ID] = @CardID))", New Hashtable From {{"@CardID", lFirstID}}))
+        Dim typSecond As cls_FML_BatchCard = clsBatchCard.GetFML_BatchCard(lFirstID, typConnection)
+        typSecond.ID = 0
+        typSecond.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = typSecond.ProductID, .StdQuantity = 100, .MixName = "Mix", ._SOHConvQty = 1}}
+        typSecond.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typSecond, Nothing, typConnection, bIsTopMostBC:=True))
+        Dim lSecondID As Long = typSecond.ID
+        ' Monday's plan has the first card at 11:00 for 2 hours and the second at 8:00 for 3.
+        For Each oPlan In {New With {.CardID = lFirstID, .Time = #1/4/2027 11:00:00 AM#, .Hours = 2}, New With {.CardID = lSecondID, .Time = #1/4/2027 8:00:00 AM#, .Hours = 3}}
+            Assert.True(clsBatchCardPlan.InsertFML_BatchCardPlan(New cls_FML_BatchCardPlan With {.BatchCardID = oPlan.CardID, .WarehouseID = 3, .WorkCentreID = lWorkCentreID, .ShiftID = lShiftID,
+                                                                                             .BatchDateTime = oPlan.Time, .ShiftStartDate = #1/4/2027 8:00:00 AM#, .DurationHours = oPlan.Hours, .Quantity = 100}, typConnection))
+        Next
+        Dim typTidy As New clsShiftPlanning
+
+        Assert.True(typTidy.TidyShiftPlan(#1/4/2027#, lWorkCentreID, lShiftID, typConnection))
+
+        ' In card order from the shift's start: the first card at 8:00, the second after it at 10:00.
+        Assert.Equal(2L, typTidy.NumberChanges)
+        Assert.Equal(#1/4/2027 8:00:00 AM#, clsBatchCardPlan.GetFML_BatchCardPlans(lFirstID, typConnection)(0).BatchDateTime)
+        Assert.Equal(#1/4/2027 10:00:00 AM#, clsBatchCardPlan.GetFML_BatchCardPlans(lSecondID, typConnection)(0).BatchDateTime)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OnlyCardsNotFinishedNorStartedOnCanBeScheduled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim StatusID = Function(eStatus As eBatchCardStatus) CLng(clsBatchCardStatusVar.GetValue(eStatus, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim bInProduction As Boolean
+
+        Assert.True(clsPlanningCommon.CanStatusAllowScheduling(StatusID(eBatchCardStatus.Entered), 0, typConnection, bInProduction))
+        Assert.False(bInProduction)
+        ' In progress: until the first completion.
+        Assert.True(clsPlanningCommon.CanStatusAllowScheduling(StatusID(eBatchCardStatus.InProgress), 0, typConnection))
+        Assert.False(clsPlanningCommon.CanStatusAllowScheduling(StatusID(eBatchCardStatus.InProgress), 20, typConnection, bInProduction))
+        Assert.True(bInProduction)
+        Assert.False(clsPlanningCommon.CanStatusAllowScheduling(StatusID(eBatchCardStatus.Completed), 0, typConnection, bInProduction))
+        Assert.True(bInProduction)
+        Assert.False(clsPlanningCommon.CanBatchCardBeScheduled(New cls_FML_BatchCard With {.StatusID = StatusID(eBatchCardStatus.Cancelled)}, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -208,4 +208,172 @@ Public Class StandInTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ClientPreferencesListingNamesTheServerAndItsDatabase()
+        ' The dialog's Load reads SELECT SERVERPROPERTY('servername').
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Using frm As New frmClientPreferencesListing(typConnection)
+            frm.Mode = ICS_Enums.enumFormOpeningMode.NormalMode
+            frm.Show()
+            Dim sLabel As String = frm.Controls.Find("lblSQLIsolationInUse", True)(0).Text
+            Assert.StartsWith("DB Server " & Environment.MachineName & ", using ", sLabel)
+            Assert.EndsWith(" in database " & typConnection.dbcConnector.DatabaseName, sLabel)
+        End Using
+        ' Load reported nothing (the listing's grid statement, SQL_Statements 'frmClientPreferencesListing', is still to write).
+        Assert.DoesNotContain("_Load:", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestWarnsOfDangerousGoodsThatMayNotTravelTogether()
+        ' Both checks fill a table variable (DECLARE @t AS TABLE, INSERT INTO @t SELECT ...) and read it in IN (SELECT ... FROM @t).
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lFlammableID As Long = AddParam(typConnection, "DG_CLASS", "3", 0)
+        Dim lCorrosiveID As Long = AddParam(typConnection, "DG_CLASS", "8", 0)
+        Dim lToxicID As Long = AddParam(typConnection, "DG_CLASS", "6", 0)
+        Dim sLine As String = "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [DGClassID], [DGUNIDNumber]) VALUES (@ConsignmentID, @ClassID, @UNID)"
+        ' On the manifest: consignment 1, class 3, UN1203. Planned for it: consignment 2, class 8, UN1789.
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@ConsignmentID", 1}, {"@ClassID", lFlammableID}, {"@UNID", "1203"}}))
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@ConsignmentID", 2}, {"@ClassID", lCorrosiveID}, {"@UNID", "1789"}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (5, 1)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID]) VALUES (2)"))
+        Dim lPlanningID As Long = dbc.Identity
+        Dim sMatrix As String = "INSERT INTO [TMS_DGMatrix] ([DGClassID1], [DGClassID2], [DGUNIDNumber1], [DGUNIDNumber2]) VALUES (@Class1, @Class2, @UNID1, @UNID2)"
+        Assert.True(dbc.ExecSQL(sMatrix, New Hashtable From {{"@Class1", lFlammableID}, {"@Class2", lCorrosiveID}, {"@UNID1", "1203"}, {"@UNID2", "1789"}}))
+        Assert.True(dbc.ExecSQL(sMatrix, New Hashtable From {{"@Class1", lFlammableID}, {"@Class2", lToxicID}, {"@UNID1", "1203"}, {"@UNID2", "2810"}}))
+
+        ' The handler answers each question with its default, Yes: the consignment may still go on.
+        Assert.True(clsDGMatrix.ValidateAddConsignmentsToManifest(New List(Of Long) From {lPlanningID}, 5, typConnection))
+
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory()
+        Assert.Contains("clsDGMatrix_1: 3" & vbTab & "8" & vbNewLine, sHistory)
+        Assert.Contains("clsDGMatrix_2: 1203" & vbTab & "1789" & vbNewLine, sHistory)
+        Assert.DoesNotContain("2810", sHistory)
+    End Sub
+
+    <Fact>
+    Public Sub PickupPutOnAnActiveManifestMovesOnToANewPlanningRow()
+        ' The new planning rows' IDs go into a table variable (INSERT ... OUTPUT INSERTED.ID INTO @NewID SELECT ...),
+        ' and the manifest line takes its row from it (UPDATE [MTRK] SET ... FROM @NewID AS NewID INNER JOIN ...).
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lDepotLocationID As Long = AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
+        Dim lPickupID As Long = AddParam(typConnection, "TRACKING_STATUS", "PICKUP", e_TrackingStatus.Pickup)
+        Dim lProposedID As Long = AddParam(typConnection, "TRACKING_STATUS", "PROPOSED", e_TrackingStatus.Proposed)
+        Dim lPickedUpID As Long = AddParam(typConnection, "TRACKING_STATUS", "PICKEDUP", e_TrackingStatus.PickedUp)
+        Dim lCompletedID As Long = AddParam(typConnection, "TRACKING_STATUS", "COMPLETED", e_TrackingStatus.Completed)
+        AddParam(typConnection, "TRACKING_STATUS", "SCHEDULED", e_TrackingStatus.Scheduled)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber], [FromDepotID], [ToDepotID]) VALUES ('M1', 2, 4)"))
+        Dim lManifestID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [DirectDeliveryFlag]) VALUES ('CN000001', 0)"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [StatusID], [InActualFlag]) VALUES (@ConsignmentID, @StatusID, 1)", New Hashtable From {{"@ConsignmentID", lConsignmentID}, {"@StatusID", lPickupID}}))
+        Dim lPlanningID As Long = dbc.Identity
+
+        Assert.True(clsTMS_Manifest.SetConsignmentToActiveManifest(1, lPlanningID, lManifestID, 0, e_ManifestType.Pickup, New clsTrackingParams(typConnection), typConnection))
+
+        Dim dtbPlanning As DataTable = dbc.GetDataTable("SELECT [ID], [StatusID], [LocationReferenceTypeID], [LocationReferenceID], [InProposedFlag], [OutActualFlag] FROM [TMS_ConsignmentPlanning] ORDER BY [ID]")
+        Assert.Equal(String.Join("|", lPlanningID, lCompletedID, 0, 0, 0, 1) & ";" & String.Join("|", lPlanningID + 1, lProposedID, lDepotLocationID, 4, 1, 0), Rows(dtbPlanning))
+        Assert.Equal(String.Join("|", lPlanningID, lPlanningID + 1, lPickedUpID), Rows(dbc.GetDataTable("SELECT [PrevPlanningID], [NextPlanningID], [LineStatusID] FROM [TMS_ManifestLine]")))
+        ' UPDATE TMS_Consignment SET ... FROM TMS_ManifestLine AS MTRK INNER JOIN TMS_Consignment ...: the pickup is dated, the status of a consignment not delivered direct stays.
+        Assert.Equal("1|0", Rows(dbc.GetDataTable("SELECT CASE WHEN [ActualPickupDate] IS NULL THEN 0 ELSE 1 END, [PhysicalStatusID] FROM [TMS_Consignment]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub LineTakenOffACompletedManifestTakesItsNextPlanningRowAway()
+        ' DELETE [TMS_ConsignmentPlanning] FROM [TMS_ManifestLine] AS [ManifestLine] INNER JOIN TMS_ConsignmentPlanning AS Planning ON ...:
+        ' the target is the table that the FROM names by an alias.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Dim sPlanning As String = "INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [InActualFlag], [OutActualFlag]) VALUES (@ConsignmentID, 1, @Out)"
+        Dim lPlanningIDs As New List(Of Long)
+        For Each iOut In {1, 0, 0}
+            Assert.True(dbc.ExecSQL(sPlanning, New Hashtable From {{"@ConsignmentID", lConsignmentID}, {"@Out", iOut}}))
+            lPlanningIDs.Add(dbc.Identity)
+        Next
+        Dim colLine As New Hashtable From {{"@ConsignmentID", lConsignmentID}, {"@Type", CInt(e_ManifestType.Line_Haul)}, {"@PrevID", lPlanningIDs(0)}, {"@NextID", lPlanningIDs(1)}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [ManifestType], [PrevPlanningID], [NextPlanningID]) VALUES (7, @ConsignmentID, @Type, @PrevID, @NextID)", colLine))
+        Dim dicLines As New Dictionary(Of Long, List(Of Long)) From {{lConsignmentID, New List(Of Long) From {dbc.Identity}}}
+
+        Assert.True(clsTMS_Manifest.RemoveConsignmentsFromCompletedManifest(dicLines, typConnection, New clsTrackingParams(typConnection)))
+
+        ' The line's next planning row goes; its previous one is open again; the other stays as it was.
+        Assert.Equal(lPlanningIDs(0) & "|0;" & lPlanningIDs(2) & "|0", Rows(dbc.GetDataTable("SELECT [ID], [OutActualFlag] FROM [TMS_ConsignmentPlanning] ORDER BY [ID]")))
+        Assert.Equal("", Rows(dbc.GetDataTable("SELECT [ID] FROM [TMS_ManifestLine]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StocktakeLinesAreNumberedInTurnByACursor()
+        ' DECLARE Csr CURSOR FOR SELECT ... OPEN Csr FETCH NEXT FROM Csr INTO @LineID WHILE @@FETCH_STATUS = 0 BEGIN ... END CLOSE Csr DEALLOCATE Csr
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim sLine As String = "INSERT INTO [StocktakeLine] ([StocktakeID], [PageNo], [LineNo]) VALUES (@StocktakeID, @PageNo, 0)"
+        For Each aiLine In {New Integer() {4, 1}, New Integer() {5, 1}, New Integer() {4, 2}, New Integer() {4, 1}}
+            Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", aiLine(0)}, {"@PageNo", aiLine(1)}}))
+        Next
+        Dim sLines As String = "SELECT [LineNo] FROM [StocktakeLine] WHERE [StocktakeID] = 4 ORDER BY [ID]"
+
+        Assert.True(dbc.ExecTransaction(clsStocktake.GetSQL_UpdateLineNo(4, False, typConnection)))
+        Assert.Equal("1;2;3", Rows(dbc.GetDataTable(sLines)))
+        Assert.Equal("0", Rows(dbc.GetDataTable("SELECT [LineNo] FROM [StocktakeLine] WHERE [StocktakeID] = 5")))
+
+        ' Finished products added later (page 999) are numbered on from the last line.
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", 4}, {"@PageNo", 999}}))
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@StocktakeID", 4}, {"@PageNo", 999}}))
+        Assert.True(dbc.ExecTransaction(clsStocktake.GetSQL_UpdateLineNo(4, True, typConnection)))
+        Assert.Equal("1;2;3;4;5", Rows(dbc.GetDataTable(sLines)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorJournalDistributionLinesAreReadWithTheirAccounts()
+        ' GetSQL_FMS_DebtorJournalDist hands its values to GetGLDistributions as parameters.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_GL_Account] ([GL_AccountNo]) VALUES ('4-1000')"))
+        Dim lAccountID As Long = dbc.Identity
+        Dim sLine As String = "INSERT INTO [FMS_DebtorJournalDist] ([DebtorJournalID], [GL_AccountID], [Description], [Amount]) VALUES (@JournalID, @AccountID, @Description, @Amount)"
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@JournalID", 8}, {"@AccountID", lAccountID}, {"@Description", "Freight"}, {"@Amount", 40D}}))
+        Assert.True(dbc.ExecSQL(sLine, New Hashtable From {{"@JournalID", 9}, {"@AccountID", lAccountID}, {"@Description", "Other journal"}, {"@Amount", 5D}}))
+
+        Dim dtvLines As DataView = clsDebtorJournalDistribution.GetGLDistributions(New cls_FMS_DebtorJournal With {.ID = 8}, False, Nothing, typConnection)
+
+        Assert.Equal("Freight|40|4-1000", String.Join(";", dtvLines.Cast(Of DataRowView)().Select(Function(r) r("Description") & "|" & CInt(r("Amount")) & "|" & r("GL_AcctNo"))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceWhoseConsignmentsHaveNoProofOfDeliveryGetsNoAttachments()
+        ' ... AND (datalength(CNH.PODImageFilename) > 0 OR PODID > 0): an empty or missing file name counts as none.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [PODImageFilename]) VALUES ('CN000001', 12, ''), ('CN000002', 12, NULL)"))
+
+        Dim lstAttachments As List(Of Net.Mail.Attachment) = clsEmail_ConsignmentPOD.GetPODInvoiceAttachments(12, Path.GetTempPath(), New List(Of Net.Mail.Attachment), typConnection, 0)
+
+        Assert.Empty(lstAttachments)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StringAggJoinsEachGroupsValuesInItsWithinGroupOrder()
+        ' STRING_AGG(x, sep) WITHIN GROUP (ORDER BY ...), as manufacturing's FML_MasterBatchGetSubBatches (db/schema.sql) sends it.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddParam(typConnection, "GRADE", "B", 1)
+        AddParam(typConnection, "GRADE", "A", 1)
+        AddParam(typConnection, "GRADE", "C", 2)
+        AddParam(typConnection, "SIZE", "S", 1)
+
+        Dim dtbGroups As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [Param], STRING_AGG(CAST([Code] AS NVARCHAR(20)), ',') WITHIN GROUP (ORDER BY [NumField1] DESC, [Code]) AS [Codes], " &
+                                                                             "ISNULL(STRING_AGG([Description], '-'), '') AS [Any] FROM [Param] WHERE [Param] IN ('GRADE', 'SIZE') GROUP BY [Param] ORDER BY [Param]")
+
+        Assert.Equal("GRADE|C,A,B;SIZE|S", Rows(dtbGroups.DefaultView.ToTable(False, "Param", "Codes")))
+        Assert.Equal(3, dtbGroups.Rows(0)("Any").ToString().Split("-"c).Length)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
