@@ -5,7 +5,7 @@ Public Class DistributionTests
     ''' The open GL period of this month (distribution journals are dated now), and the journal types, review status and
     ''' folio number a distribution journal takes.
     ''' </summary>
-    Private Shared Function AddDistributionSetUp(ByVal typConnection As clsConnectionVars) As Long
+    Friend Shared Function AddDistributionSetUp(ByVal typConnection As clsConnectionVars) As Long
         Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
         Dim dteStart As New Date(Today.Year, Today.Month, 1)
         Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(New cls_FMS_GL_Calendar With {.YearID = 1, .GLPeriod = dteStart.ToString("yyyyMM"), .PeriodStartDate = dteStart,

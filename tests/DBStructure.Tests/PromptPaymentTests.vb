@@ -54,4 +54,43 @@ Public Class PromptPaymentTests
         Assert.Contains("clsPromptPayment_1", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PromptPaymentsAreDistributedAgainstTheBankAndReopenedWhenTheJournalIsCancelled()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        ' The parameters in the order the test above adds them: the payment statuses are kept for the process.
+        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
+        AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
+        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
+        AddParam(typConnection, "JOURNAL_TYPE", "PPAY", 17)
+        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "PPAY", 16)
+        Dim lChequeID As Long
+        Dim typPayment As cls_FMS_PromptPayment = NewPayment(typConnection, lChequeID)
+        typPayment.StatusID = lEnteredID
+        typPayment.PaymentDate = Today
+        typPayment.GLPeriodID = lPeriodID
+        Assert.True(clsPromptPayment.InsertFMS_PromptPayment(typPayment, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim lBankGLAccountID As Long = clsBankAccount.GetFMS_BankAccount(typPayment.BankAccountID, typConnection).GL_AccountID
+        Dim lstJournalIDs As New List(Of Long)
+
+        Assert.True(New clsDistributions_PromptPayment().GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_PromptPayment]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
+        Assert.Equal(110.0, typJournal.Amount)
+        Assert.Equal(lPeriodID, typJournal.GL_PeriodID)
+        ' Repairs and GST debited from the payment's lines, the bank credited with the whole payment.
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [Amount]")
+        Assert.Equal({lBankGLAccountID, 22L, 61L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+        Assert.Equal({-110D, 10D, 100D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+        Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+        Assert.Equal(1, clsPromptPayment.GetFMS_PromptPayment(typPayment.ID, typConnection).DistributedFlag)
+        ' Cancelling the journal leaves the payment to be distributed again.
+        Assert.True(clsDistributions_PromptPayment.CancelJournal(typJournal, typConnection))
+        Assert.Equal(0, clsPromptPayment.GetFMS_PromptPayment(typPayment.ID, typConnection).DistributedFlag)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
