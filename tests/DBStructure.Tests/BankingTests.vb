@@ -148,4 +148,50 @@ Public Class BankingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ExtraItemsAreDistributedAgainstTheBankWithTheirTaxAndReopenedWhenTheJournalIsCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' In the order the tests above add them: clsBankRecVariables keeps the IDs for the process.
+        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
+        Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
+        Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
+        Dim lEnteredID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "ENTERED").ID
+        Dim lDistributedID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "DISTRIBUTED").ID
+        Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
+        AddParam(typConnection, "JOURNAL_TYPE", "BREC", 14)
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim lGSTID As Long = LedgerTests.AddGLAccount(typConnection, "2200")
+        Dim lInterestID As Long = LedgerTests.AddGLAccount(typConnection, "4500")
+        ' The GST account of extra income and of extra expenses, from their GL matrices.
+        For Each sMatrix As String In {"BANK_REC_TAX_INCOME", "BANK_REC_TAX_EXPENSE"}
+            Dim typMatrix As New cls_GLMatrix
+            typMatrix.GLMatrix.GLMatrixCodeID = clsParamVar.GetClass(typConnection, "GL_MATRIX_NAME", ManageParameters.ReturnTypes.Code, sMatrix).ID
+            typMatrix.GLMatrix.GLMatrixDetail = New cls_GLMatrixDetail With {.AccountID = lGSTID, .LocationID = lLocationID}
+            Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsGLMatrix.InsertGLMatrix(typMatrix, typConnection)))
+        Next
+        Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS", lLocationID)
+        clsBankRecVariables.Initialise(typConnection)
+        ' Interest of 11.00, 1.00 of it GST, that the bank paid this month.
+        Dim typExtra As New cls_FMS_ReconciliationExtra With {.BankAccountID = typAccount.ID, .TypeID = lIncomeID, .TranDate = Today, .GLAccountID = lInterestID, .GLLocationID = lLocationID,
+            .Amount = 11, .TaxAmount = 1, .Description = "Interest", .StatusID = lEnteredID, .GLPeriodID = lPeriodID}
+        Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-6", .OpeningDate = Today.AddDays(-Today.Day + 1), .StatementDate = Today, .OpeningBalance = 1000, .ClosingBalance = 1011, .BankAccountID = typAccount.ID}
+        typStatement.Details = {New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.ReconciliationExtra), .StatementDate = Today, ._ReconciliationExtra = typExtra}}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsBankReconciliation.GetSQL_InsertBankReconciliation(typStatement, typConnection)), typConnection.chlHandler.GetMessageHistory())
+        Dim lExtraID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_ReconciliationExtra]").Rows(0)("ID"))
+        Dim lstJournalIDs As New List(Of Long)
+
+        Assert.True(New clsDistributions_BankReconciliation(typConnection).GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_ReconciliationExtra]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
+        Assert.Equal(11.0, typJournal.Amount)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [Amount]")
+        Assert.Equal({lInterestID, lGSTID, typAccount.GL_AccountID}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+        Assert.Equal({-10D, -1D, 11D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+        Assert.Equal(lDistributedID, clsReconciliationExtra.GetFMS_ReconciliationExtra(lExtraID, typConnection).StatusID)
+        ' Cancelling the journal leaves the extra item to be distributed again.
+        Assert.True(clsDistributions_BankReconciliation.CancelJournal(typJournal, typConnection))
+        Assert.Equal(lEnteredID, clsReconciliationExtra.GetFMS_ReconciliationExtra(lExtraID, typConnection).StatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

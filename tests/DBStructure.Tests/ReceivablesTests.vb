@@ -138,7 +138,7 @@ Public Class ReceivablesTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The parameters clsBankRecVariables loads: every reference type a reconciliation line may name, and the statuses.</summary>
+    ''' <summary>The parameters clsBankRecVariables loads: every reference type a reconciliation line may name, the statuses, and the names of the extra items' tax matrices.</summary>
     Friend Shared Function AddBankRecParams(ByVal typConnection As clsConnectionVars) As Dictionary(Of eDocumentReferenceType, Long)
         Dim dicTypes As New Dictionary(Of eDocumentReferenceType, Long)
         For Each eType As eDocumentReferenceType In {eDocumentReferenceType.Debtor_Receipt, eDocumentReferenceType.Creditor_Payment, eDocumentReferenceType.Creditor_Payment_AutoEFT,
@@ -150,6 +150,9 @@ Public Class ReceivablesTests
         AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "CANCELLED", eBankReconciliationStatus.Cancelled)
         AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "ENTERED", eReconciliationExtraStatus.Entered)
         AddParam(typConnection, "RECONCILIATION_EXTRA_TYPE", "INCOME", eReconciliationExtraType.Income)
+        AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "DISTRIBUTED", eReconciliationExtraStatus.Distributed)
+        AddParam(typConnection, "GL_MATRIX_NAME", "BANK_REC_TAX_INCOME", 0)
+        AddParam(typConnection, "GL_MATRIX_NAME", "BANK_REC_TAX_EXPENSE", 0)
         Return dicTypes
     End Function
 
