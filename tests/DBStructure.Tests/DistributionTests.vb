@@ -156,4 +156,89 @@ Public Class DistributionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CreditorPaymentsAreDistributedThroughTheClientsLedgerAndReopenedWhenTheJournalIsCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        Try
+            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+            AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
+            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
+            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
+            Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+            AddParam(typConnection, "JOURNAL_TYPE", "MASS", eJournalType.Mass_Transactions_Journal)
+            AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
+            Dim lCreditorID As Long
+            Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
+            Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = Today, .CreditorID = lCreditorID, .TotalAmount = 110, .PaymentReference = "EFT 7", .ExchangeRate = 1}
+            typPayment.Details = {New cls_FMS_CreditorPaymentsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 110,
+                                  ._OpeningBalance = 110, ._ClosingBalance = 0, ._OriginalAmount = 110, ._OriginalDate = #3/5/2026#, ._DueDate = #4/4/2026#}}
+            Dim lPaymentID As Long = clsCreditorPayment.InsertCreditorPayment(typPayment, True, lPeriodID, typConnection)
+            Assert.True(lPaymentID > 0, typConnection.chlHandler.GetMessageHistory())
+            Dim lstJournalIDs As New List(Of Long)
+
+            Assert.True(New clsDistributions_CreditorPayments().GenerateDistributions(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorPaymentsHeader]"), lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
+            Assert.Equal(110.0, typJournal.Amount)
+            Assert.Equal(lPeriodID, typJournal.GL_PeriodID)
+            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [Amount]")
+            Assert.Equal({10L, 22L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+            Assert.Equal({-110D, 110D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+            Assert.Equal(lPaymentDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+            Assert.Equal(DBConnector.YesNoType.Yes, clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection).IsDistributed)
+            ' Cancelling the journal leaves the payment to be distributed again.
+            Assert.True(clsDistributions_CreditorPayments.CancelJournal(typJournal, typConnection))
+            Assert.Equal(DBConnector.YesNoType.No, clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection).IsDistributed)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CashReceiptsAreDistributedThroughTheClientsLedgerOnlyWhenTheyBalance()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        Try
+            ' The parameters in the order the receivables tests add them: clsCashReceipt keeps their IDs for the process.
+            AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+            AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
+            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+            Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+            AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+            Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+            AddParam(typConnection, "JOURNAL_TYPE", "CRCPT", 5)
+            Dim lDebtorID As Long
+            Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
+            Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = Today, .CustomerID = lDebtorID, .TotalAmount = 110, .PaymentReference = "EFT 42", .ExchangeRate = 1, .BatchReferenceNo = ""}
+            typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 110,
+                                  ._DebtorID = lDebtorID, ._OpeningBalance = 110, ._OriginalAmount = 110, ._OriginalDate = #3/10/2026#, ._DueDate = #4/9/2026#}}
+            Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceipt.GetSQL_InsertCashReceipt(typReceipt, True, lPeriodID, typConnection)))
+            Dim dtlReceipts As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CashReceiptsHeader]")
+            Dim lReceiptID As Long = CLng(dtlReceipts.Rows(0)("ID"))
+            Dim lstJournalIDs As New List(Of Long)
+
+            Assert.True(New clsDistributions_CashReceipt().GenerateDistributions(dtlReceipts, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
+            Assert.Equal(110.0, typJournal.Amount)
+            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [Amount]")
+            Assert.Equal({12L, 10L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+            Assert.Equal(lReceiptDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+            Assert.Equal(DBConnector.YesNoType.Yes, clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(lReceiptID, typConnection).IsDistributed)
+            Assert.True(clsDistributions_CashReceipt.CancelJournal(typJournal, typConnection))
+            Assert.Equal(DBConnector.YesNoType.No, clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(lReceiptID, typConnection).IsDistributed)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+            ' A receipt whose total no longer matches its lines stops the run, and nothing is distributed.
+            Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_CashReceiptsHeader] SET [TotalAmount] = 120 WHERE [ID] = @ID", New Hashtable From {{"@ID", lReceiptID}}))
+            Assert.False(New clsDistributions_CashReceipt().GenerateDistributions(dtlReceipts, New List(Of Long), New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection))
+            Assert.Contains("clsDistributions_CashReceipt_1", typConnection.chlHandler.GetMessageHistory())
+            Assert.Equal(DBConnector.YesNoType.No, clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(lReceiptID, typConnection).IsDistributed)
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
 End Class

@@ -38,7 +38,7 @@ Public Class PayablesTests
     End Sub
 
     ''' <summary>Saves an invoice of 110.00 to a new creditor owed 110.00 and posts it to the creditor's ledger; returns the invoice.</summary>
-    Private Shared Function PostedInvoice(ByVal typConnection As clsConnectionVars, ByVal lInvoiceDocTypeID As Long, ByVal lPeriodID As Long, ByRef lCreditorID As Long) As cls_FMS_CreditorInvoice
+    Friend Shared Function PostedInvoice(ByVal typConnection As clsConnectionVars, ByVal lInvoiceDocTypeID As Long, ByVal lPeriodID As Long, ByRef lCreditorID As Long) As cls_FMS_CreditorInvoice
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [CurrentBalance]) VALUES ('C001', 'Bolt Supplies', 110)"))
         lCreditorID = typConnection.dbcConnector.Identity()
         Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(lCreditorID)
@@ -186,7 +186,7 @@ Public Class PayablesTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22, its trade debtors account GL account 12; it sets up nothing else.</summary>
+    ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22, its trade debtors account GL account 12, its bank GL account 10; receipts and payments post their lines against the bank; it sets up nothing else.</summary>
     Friend Class ClientLedger
         Implements ClientSpecificInterface.iGeneralLedger
         ''' <summary>The GL location of the trade creditors account (none unless a test sets one).</summary>
@@ -243,10 +243,30 @@ Public Class PayablesTests
             Return 0
         End Function
         Public Function GetDistributionDetail_CashReceipt(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typCashReceipt As cls_FMS_CashReceiptsHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_CashReceipt
-            Return Nothing
+            ' Each line paid off trade debtors, the whole receipt into the bank.
+            Dim lstLines As New List(Of cls_FMS_DistributionDetail)
+            For Each typLine As cls_FMS_CashReceiptsLines In typCashReceipt.Details
+                lstLines.Add(New cls_FMS_DistributionDetail With {.GL_AccountID = 12, .Amount = -typLine.AmountPaid})
+            Next
+            lstLines.Add(New cls_FMS_DistributionDetail With {.GL_AccountID = 10, .Amount = typCashReceipt.TotalAmount})
+            For Each typDetail As cls_FMS_DistributionDetail In lstLines
+                typDetail.DocumentTypeID = lDocTypeID : typDetail.DocumentRefID = typCashReceipt.ID : typDetail.DocumentDate = typCashReceipt.ReceiptDate
+                typDetail.JournalHeaderID = lJournalHeaderID : typDetail.GL_PeriodID = lGLPeriodID
+            Next
+            Return lstLines.ToArray()
         End Function
         Public Function GetDistributionDetail_CreditorPayments(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typPayment As cls_FMS_CreditorPaymentsHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_CreditorPayments
-            Return Nothing
+            ' Each line paid off trade creditors, the whole payment out of the bank.
+            Dim lstLines As New List(Of cls_FMS_DistributionDetail)
+            For Each typLine As cls_FMS_CreditorPaymentsLines In typPayment.Details
+                lstLines.Add(New cls_FMS_DistributionDetail With {.GL_AccountID = 22, .Amount = typLine.AmountPaid})
+            Next
+            lstLines.Add(New cls_FMS_DistributionDetail With {.GL_AccountID = 10, .Amount = -typPayment.TotalAmount})
+            For Each typDetail As cls_FMS_DistributionDetail In lstLines
+                typDetail.DocumentTypeID = lDocTypeID : typDetail.DocumentRefID = typPayment.ID : typDetail.DocumentDate = typPayment.PaymentDate
+                typDetail.JournalHeaderID = lJournalHeaderID : typDetail.GL_PeriodID = lGLPeriodID
+            Next
+            Return lstLines.ToArray()
         End Function
         Public Function GetDistributionDetail_ConsInvoice(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typInvoice As cls_FMS_InvoiceHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_ConsInvoice
             Return Nothing
@@ -290,6 +310,38 @@ Public Class PayablesTests
             Assert.Equal(110D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [MTDInvoices] FROM [FMS_CreditorMonthlyMovement] WHERE [CreditorID] = " & lCreditorID).Rows(0)(0)))
             Assert.Equal(110D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [YTDInvoices] FROM [FMS_CreditorYearlyMovement] WHERE [GLYearID] = " & lYearID).Rows(0)(0)))
             Assert.Equal(110.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReversedInvoiceUpdateTakesTheInvoiceBackOutOfTheCreditorsLedger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger}, typConnection)
+        Try
+            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+            Dim lYearID As Long
+            OpenMarch2026(typConnection, lYearID)
+            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
+            AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            ' The reversal's update variables read the default tax.
+            AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
+            Dim lCreditorID As Long
+            Dim typInvoice As cls_FMS_CreditorInvoice = MerchantInvoice(typConnection, -110, lCreditorID)
+            Dim typVariables As clsCreditorInvoiceUpdate_Variables = Nothing
+            Assert.True(New clsCreditorInvoiceUpdate(typConnection).UpdateInvoice(typVariables, typInvoice.ID, False, typConnection))
+
+            Assert.True(clsCreditorInvoiceUpdate.ReverseInvoiceUpdate(New List(Of Long) From {typInvoice.ID}, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Assert.Equal(DBConnector.YesNoType.No, clsCreditorInvoice.GetFMS_CreditorInvoice(typInvoice.ID, typConnection, False).InvoiceUpdated)
+            ' The reversal posts -110 against the invoice, closing it at 0, and the creditor owes nothing again.
+            Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [TransactionAmount], [ClosingBalanceAmount] FROM [FMS_CreditorTransaction] WHERE [DocumentReferenceID] = " & typInvoice.ID & " ORDER BY [ID]")
+            Assert.Equal({110D, -110D}, dtaLedger.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TransactionAmount"))).ToArray())
+            Assert.Equal(0D, CDec(dtaLedger.Rows(1)("ClosingBalanceAmount")))
+            Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataTable("SELECT [MTDInvoices] FROM [FMS_CreditorMonthlyMovement] WHERE [CreditorID] = " & lCreditorID).Rows(0)(0)))
+            Assert.Equal(0.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             Mod_GlobalVariables.Initialise(Nothing, typConnection)

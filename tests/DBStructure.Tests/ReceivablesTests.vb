@@ -226,25 +226,33 @@ Public Class ReceivablesTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    <Fact>
-    Public Sub UpdatedInvoiceEntersTheDebtorsLedgerAndItsTaxTheBAS()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim typBASYear As cls_FMS_BAS_Year = TaxTests.AddBASQuarter(typConnection)
-        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+    ''' <summary>The open March 2026 period and its BAS quarter, the parameters an invoice update reads, and a saved 110.00 invoice (10.00 GST) to a new debtor; returns the invoice.</summary>
+    Private Shared Function InvoiceToUpdate(ByVal typConnection As clsConnectionVars, ByRef typBASYear As cls_FMS_BAS_Year, ByRef lPeriodID As Long, ByRef lInvoiceDocTypeID As Long, ByRef lInvoiceTxnTypeID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader
+        typBASYear = TaxTests.AddBASQuarter(typConnection)
+        lPeriodID = LedgerTests.AddOpenMarch(typConnection)
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        lInvoiceDocTypeID = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "CRN", eDocumentReferenceType.Credit)
-        Dim lInvoiceTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
+        lInvoiceTxnTypeID = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
         For Each iRecordType As Integer In {1, 2, 4, 5}
             AddParam(typConnection, "INVOICE_RECORD_TYPE", "RT" & iRecordType, iRecordType)
         Next
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ABN]) VALUES ('D001', 'Acme Stores', '51 824 753 556')"))
-        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        lDebtorID = typConnection.dbcConnector.Identity()
         Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
         typInvoice.CustID = lDebtorID
         typInvoice.Type_InvCred = clsParamVar.GetClass(typConnection, "INVOICE_RECORD_TYPE", ManageParameters.ReturnTypes.Code, "RT1").ID
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+        Return typInvoice
+    End Function
+
+    <Fact>
+    Public Sub UpdatedInvoiceEntersTheDebtorsLedgerAndItsTaxTheBAS()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBASYear As cls_FMS_BAS_Year = Nothing
+        Dim lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = InvoiceToUpdate(typConnection, typBASYear, lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID)
 
         Assert.True(clsInvoiceUpdate.GenerateInvoiceUpdate(New List(Of Long) From {typInvoice.ID}, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
 
@@ -266,6 +274,36 @@ Public Class ReceivablesTests
         ' The update reports what it posted, and nothing else.
         Assert.Equal(1, typConnection.chlHandler.GetMessageHistory().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
         Assert.Contains("clsInvoiceUpdate_18", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReversedInvoiceUpdateTakesTheInvoiceBackOutOfTheDebtorsLedgerUnlessItIsPaid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBASYear As cls_FMS_BAS_Year = Nothing
+        Dim lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = InvoiceToUpdate(typConnection, typBASYear, lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID)
+        Dim typPaid As cls_FMS_InvoiceHeader = NewInvoice()
+        typPaid.CustID = lDebtorID
+        typPaid.Type_InvCred = typInvoice.Type_InvCred
+        Assert.True(clsInvoice.SaveInvoice(typPaid, typConnection))
+        Assert.True(clsInvoiceUpdate.GenerateInvoiceUpdate(New List(Of Long) From {typInvoice.ID, typPaid.ID}, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+        ' The update reports what it posted.
+        Dim sUpdateReport As String = typConnection.chlHandler.GetMessageHistory()
+
+        Assert.True(clsInvoiceUpdate.ReverseInvoiceUpdate(New List(Of Long) From {typInvoice.ID}, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' The reversal posts -110 against the invoice, closing it at 0; the debtor owes only the other invoice.
+        Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [TransactionAmount], [ClosingBalanceAmount] FROM [FMS_DebtorTransaction] WHERE [DocumentReferenceID] = " & typInvoice.ID & " ORDER BY [ID]")
+        Assert.Equal({110D, -110D}, dtaLedger.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TransactionAmount"))).ToArray())
+        Assert.Equal(0D, CDec(dtaLedger.Rows(1)("ClosingBalanceAmount")))
+        Assert.Equal(110.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Equal(sUpdateReport, typConnection.chlHandler.GetMessageHistory())
+        ' An invoice part paid (40.00 received) is not reversed.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_DebtorTransaction] ([DocumentTypeID], [DocumentReferenceID], [DebtorID], [RecordDate], [TransactionAmount], [GLPeriodID], [ClosingBalanceAmount]) VALUES (@DocType, @InvoiceID, @DebtorID, '2026-03-31', -40, @PeriodID, 70)",
+                                                       New Hashtable From {{"@DocType", lInvoiceDocTypeID}, {"@InvoiceID", typPaid.ID}, {"@DebtorID", lDebtorID}, {"@PeriodID", lPeriodID}}))
+        Assert.False(clsInvoiceUpdate.ReverseInvoiceUpdate(New List(Of Long) From {typPaid.ID}, typConnection))
+        Assert.Contains("clsInvoiceUpdate_16", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorTransaction] WHERE [DocumentReferenceID] = " & typPaid.ID).Rows.Count)
     End Sub
 
     <Fact>
