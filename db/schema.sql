@@ -9618,6 +9618,42 @@ CREATE TABLE [FMS_PreInvoiceSubLines] (
     [DocumentLineID] INT NOT NULL DEFAULT 0
 )
 GO
+-- Service charges a warehouse raises on a debtor, with their charge lines, that invoice runs take onto pre-invoices
+CREATE TABLE [WMS_ServiceCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeNo] NVARCHAR(20) NOT NULL DEFAULT '',
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(50) NOT NULL DEFAULT '',
+    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NOT NULL DEFAULT '',
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Generated] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ServiceChargeLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
+)
+GO
 -- Replacement invoices: the invoice an invoice replaces, and why.
 CREATE TABLE [FMS_ReplacementDetail] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

@@ -31,6 +31,43 @@ Public Class PreInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub ServiceChargeReadyForInvoiceIsAddedOnceToAConsolidatedPreInvoiceWithItsChargeLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lReadyID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "READY", 3)
+        Dim lPreInvoicedID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "PREINV", 4)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('TRANSLATIONS', 'Extra Charge', 'Extra Charge')"))
+        Dim lUOMID As Long = AddParam(typConnection, "UOM", "PLT", 0)
+        Dim lHandlingID As Long = AddParam(typConnection, "SERVICE_CHARGE_TYPE", "HANDLING", 0)
+        clsWMS_Variables.Initialise(typConnection)
+        Dim typPreInvoice As New cls_FMS_PreInvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/31/2026#}
+        Assert.True(clsPreInvoiceHeader.InsertFMS_PreInvoiceHeader(typPreInvoice, typConnection))
+        Dim lPreInvoiceID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_PreInvoiceHeader]").Rows(0)(0))
+        ' Service charge SC0007: 60.00 + 6.00 tax, in two handling lines of 20 and 10 pallets.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ServiceCharge] ([ServiceChargeNo], [DebtorID], [WarehouseID], [ChargeDate], [CustomerReference], [SubTotal], [Tax], [ChargeTotal], [Notes], [StatusID]) VALUES ('SC0007', 7, 2, '2026-03-20', 'PO 88', 60, 6, 66, 'Pallet handling', @StatusID)",
+                                                       New Hashtable From {{"@StatusID", lReadyID}}))
+        Dim lChargeID As Long = typConnection.dbcConnector.Identity()
+        For Each objLine In {New With {.Qty = 20, .Total = 40}, New With {.Qty = 10, .Total = 20}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ServiceChargeLine] ([ServiceChargeID], [ChargeTypeID], [UOMID], [ChargeQuantity], [ChargeRate], [LineTotal], [Tax], [Notes]) VALUES (@ChargeID, @TypeID, @UOMID, @Qty, 2, @Total, @Tax, 'Handling')",
+                                                           New Hashtable From {{"@ChargeID", lChargeID}, {"@TypeID", lHandlingID}, {"@UOMID", lUOMID}, {"@Qty", objLine.Qty}, {"@Total", objLine.Total}, {"@Tax", objLine.Total / 10}}))
+        Next
+
+        Assert.True(clsPreInvoice_ServiceCharge.AddToConsolidatedPreInvoice(lChargeID, lPreInvoiceID, typConnection), typConnection.chlHandler.GetMessageHistory())
+        ' Added again, the charge, no longer ready for invoice, adds nothing.
+        Assert.True(clsPreInvoice_ServiceCharge.AddToConsolidatedPreInvoice(lChargeID, lPreInvoiceID, typConnection))
+
+        Dim typRead As cls_FMS_PreInvoiceHeader = clsPreInvoice_ServiceCharge.GetPreInvoiceDetail(lPreInvoiceID, typConnection)
+        Dim typLine As cls_FMS_PreInvoiceLines = Assert.Single(typRead.InvoiceLines)
+        Assert.Equal("SC0007", typLine.TextField1)
+        Assert.Equal(66.0, typLine.Amount)
+        Assert.Equal("PO 88", typLine.TextField5)
+        Assert.Equal({"Extra Charge", "Extra Charge"}, typLine.InvoiceSublines.Select(Function(l) l.TextField1).ToArray())
+        Assert.Equal({40.0, 20.0}, typLine.InvoiceSublines.Select(Function(l) CDbl(l.NumField1)).ToArray())
+        Assert.Equal({"PLT", "HANDLING"}, {typLine.InvoiceSublines(0).TextField3, typLine.InvoiceSublines(0).TextField4})
+        Assert.Equal(lPreInvoicedID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [StatusID] FROM [WMS_ServiceCharge]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AssetDepreciationIsRecordedWithItsTransactionAndSummedOverTheYears()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For nType As Integer = 1 To 6
