@@ -194,4 +194,38 @@ Public Class BankingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub StatementListsTheAccountsUnreconciledReceiptsAndPaymentsUpToItsDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' In the order the tests above add them: clsBankRecVariables keeps the IDs for the process.
+        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
+        Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
+        Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
+        clsBankRecVariables.Initialise(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
+        Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
+        ' R0001 is listed; R0002 is after the statement date, R0003 already reconciled, R0004 paid into another account, the draft not yet committed.
+        For Each objReceipt In {New With {.No = "R0001", .Folio = "", .Date = #3/10/2026#, .Reconciled = 0, .AccountID = typAccount.ID},
+                                New With {.No = "R0002", .Folio = "", .Date = #3/20/2026#, .Reconciled = 0, .AccountID = typAccount.ID},
+                                New With {.No = "R0003", .Folio = "", .Date = #3/11/2026#, .Reconciled = 1, .AccountID = typAccount.ID},
+                                New With {.No = "R0004", .Folio = "", .Date = #3/11/2026#, .Reconciled = 0, .AccountID = typAccount.ID + 1},
+                                New With {.No = "", .Folio = "PR0001", .Date = #3/11/2026#, .Reconciled = 0, .AccountID = typAccount.ID}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [BankAccountID], [TotalAmount], [ReconciliatedFlag]) VALUES (@No, @Folio, '', @Date, @DebtorID, @AccountID, 75, @Reconciled)",
+                                                           New Hashtable From {{"@No", objReceipt.No}, {"@Folio", objReceipt.Folio}, {"@Date", objReceipt.Date}, {"@DebtorID", lDebtorID}, {"@AccountID", objReceipt.AccountID}, {"@Reconciled", objReceipt.Reconciled}}))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [FolioNo], [PaymentDate], [CreditorID], [BankAccountID], [TotalAmount]) VALUES ('CP0001', '', '2026-03-12', @CreditorID, @AccountID, 40)",
+                                                       New Hashtable From {{"@CreditorID", lCreditorID}, {"@AccountID", typAccount.ID}}))
+
+        Dim dtvLines As DataView = clsBankReconciliation.GetBankReconciliationDataview(#3/15/2026#, typAccount.ID, typConnection)
+
+        Assert.Equal({"R0001", "CP0001"}, dtvLines.Cast(Of DataRowView).Select(Function(r) CStr(r("Reference"))).ToArray())
+        Assert.Equal({"Acme Stores", "Bolt Supplies"}, dtvLines.Cast(Of DataRowView).Select(Function(r) CStr(r("CreditorDebtor"))).ToArray())
+        Assert.Equal({75D, 0D}, dtvLines.Cast(Of DataRowView).Select(Function(r) CDec(r("Deposit"))).ToArray())
+        Assert.Equal({0D, 40D}, dtvLines.Cast(Of DataRowView).Select(Function(r) CDec(r("Withdrawal"))).ToArray())
+        Assert.Equal({dicTypes(eDocumentReferenceType.Debtor_Receipt), dicTypes(eDocumentReferenceType.Creditor_Payment)}, dtvLines.Cast(Of DataRowView).Select(Function(r) CLng(r("ReferenceTypeID"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -30,26 +30,40 @@ Public Class PreInvoiceTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>The service charge statuses (3 ready for invoice, 4 pre-invoiced), the extra charge translation, a pallet UOM and a handling charge type; loaded for the invoice run.</summary>
+    Private Shared Sub AddServiceChargeSetUp(ByVal typConnection As clsConnectionVars, ByRef lReadyID As Long, ByRef lPreInvoicedID As Long)
+        lReadyID = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "READY", 3)
+        lPreInvoicedID = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "PREINV", 4)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('TRANSLATIONS', 'Extra Charge', 'Extra Charge')"))
+        AddParam(typConnection, "UOM", "PLT", 0)
+        AddParam(typConnection, "SERVICE_CHARGE_TYPE", "HANDLING", 0)
+        clsWMS_Variables.Initialise(typConnection)
+    End Sub
+
+    ''' <summary>A service charge of debtor 7 with a subtotal of dSubTotal plus 10% tax, and one handling line (2.00 a pallet) per line total; returns its ID.</summary>
+    Private Shared Function AddServiceCharge(ByVal typConnection As clsConnectionVars, ByVal sChargeNo As String, ByVal lStatusID As Long, ByVal dSubTotal As Decimal, ByVal dLineTotals() As Decimal) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ServiceCharge] ([ServiceChargeNo], [DebtorID], [WarehouseID], [ChargeDate], [CustomerReference], [SubTotal], [Tax], [ChargeTotal], [Notes], [StatusID]) VALUES (@No, 7, 2, '2026-03-20', 'PO 88', @SubTotal, @Tax, @Total, 'Pallet handling', @StatusID)",
+                                                       New Hashtable From {{"@No", sChargeNo}, {"@SubTotal", dSubTotal}, {"@Tax", dSubTotal / 10}, {"@Total", dSubTotal * 1.1D}, {"@StatusID", lStatusID}}))
+        Dim lChargeID As Long = typConnection.dbcConnector.Identity()
+        Dim lUOMID As Long = clsParamVar.GetClass(typConnection, "UOM", ManageParameters.ReturnTypes.Code, "PLT").ID
+        Dim lHandlingID As Long = clsParamVar.GetClass(typConnection, "SERVICE_CHARGE_TYPE", ManageParameters.ReturnTypes.Code, "HANDLING").ID
+        For Each dTotal As Decimal In dLineTotals
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ServiceChargeLine] ([ServiceChargeID], [ChargeTypeID], [UOMID], [ChargeQuantity], [ChargeRate], [LineTotal], [Tax], [Notes]) VALUES (@ChargeID, @TypeID, @UOMID, @Qty, 2, @Total, @Tax, 'Handling')",
+                                                           New Hashtable From {{"@ChargeID", lChargeID}, {"@TypeID", lHandlingID}, {"@UOMID", lUOMID}, {"@Qty", dTotal / 2}, {"@Total", dTotal}, {"@Tax", dTotal / 10}}))
+        Next
+        Return lChargeID
+    End Function
+
     <Fact>
     Public Sub ServiceChargeReadyForInvoiceIsAddedOnceToAConsolidatedPreInvoiceWithItsChargeLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lReadyID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "READY", 3)
-        Dim lPreInvoicedID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "PREINV", 4)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('TRANSLATIONS', 'Extra Charge', 'Extra Charge')"))
-        Dim lUOMID As Long = AddParam(typConnection, "UOM", "PLT", 0)
-        Dim lHandlingID As Long = AddParam(typConnection, "SERVICE_CHARGE_TYPE", "HANDLING", 0)
-        clsWMS_Variables.Initialise(typConnection)
+        Dim lReadyID, lPreInvoicedID As Long
+        AddServiceChargeSetUp(typConnection, lReadyID, lPreInvoicedID)
         Dim typPreInvoice As New cls_FMS_PreInvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/31/2026#}
         Assert.True(clsPreInvoiceHeader.InsertFMS_PreInvoiceHeader(typPreInvoice, typConnection))
         Dim lPreInvoiceID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_PreInvoiceHeader]").Rows(0)(0))
-        ' Service charge SC0007: 60.00 + 6.00 tax, in two handling lines of 20 and 10 pallets.
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ServiceCharge] ([ServiceChargeNo], [DebtorID], [WarehouseID], [ChargeDate], [CustomerReference], [SubTotal], [Tax], [ChargeTotal], [Notes], [StatusID]) VALUES ('SC0007', 7, 2, '2026-03-20', 'PO 88', 60, 6, 66, 'Pallet handling', @StatusID)",
-                                                       New Hashtable From {{"@StatusID", lReadyID}}))
-        Dim lChargeID As Long = typConnection.dbcConnector.Identity()
-        For Each objLine In {New With {.Qty = 20, .Total = 40}, New With {.Qty = 10, .Total = 20}}
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ServiceChargeLine] ([ServiceChargeID], [ChargeTypeID], [UOMID], [ChargeQuantity], [ChargeRate], [LineTotal], [Tax], [Notes]) VALUES (@ChargeID, @TypeID, @UOMID, @Qty, 2, @Total, @Tax, 'Handling')",
-                                                           New Hashtable From {{"@ChargeID", lChargeID}, {"@TypeID", lHandlingID}, {"@UOMID", lUOMID}, {"@Qty", objLine.Qty}, {"@Total", objLine.Total}, {"@Tax", objLine.Total / 10}}))
-        Next
+        ' Service charge SC0007: 60.00 + 6.00 tax, in two handling lines of 40.00 and 20.00.
+        Dim lChargeID As Long = AddServiceCharge(typConnection, "SC0007", lReadyID, 60, {40D, 20D})
 
         Assert.True(clsPreInvoice_ServiceCharge.AddToConsolidatedPreInvoice(lChargeID, lPreInvoiceID, typConnection), typConnection.chlHandler.GetMessageHistory())
         ' Added again, the charge, no longer ready for invoice, adds nothing.
@@ -65,6 +79,36 @@ Public Class PreInvoiceTests
         Assert.Equal({"PLT", "HANDLING"}, {typLine.InvoiceSublines(0).TextField3, typLine.InvoiceSublines(0).TextField4})
         Assert.Equal(lPreInvoicedID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [StatusID] FROM [WMS_ServiceCharge]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceRunConsolidatesReadyChargesSkipsOthersAndStopsAtAChargeWhoseLinesDoNotAddUp()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lReadyID, lPreInvoicedID As Long
+        AddServiceChargeSetUp(typConnection, lReadyID, lPreInvoicedID)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        AddServiceCharge(typConnection, "SC0001", lReadyID, 60, {40D, 20D})
+        AddServiceCharge(typConnection, "SC0002", 0, 30, {30D})
+        AddServiceCharge(typConnection, "SC0003", lReadyID, 50, {20D, 20D})
+        Dim dtvCharges As New DataView(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [WMS_ServiceCharge] ORDER BY [ID]"))
+        Dim typDebtor As cls_Debtor = clsDebtor.GetDebtor(7, typConnection, True)
+        Dim typInvoice As New cls_FMS_PreInvoiceHeader With {.CustID = 7, .ConsolidateInv = DBConnector.YesNoType.Yes, .InvoiceLines = {}, ._DocumentID = {}}
+
+        ' The run takes the charges in turn until one fails.
+        Assert.True(clsPreInvoice_ServiceCharge.SetPreInvoice_Consolidated(typDebtor, typInvoice, dtvCharges, 0, typConnection))
+        Assert.True(clsPreInvoice_ServiceCharge.SetPreInvoice_Consolidated(typDebtor, typInvoice, dtvCharges, 1, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.False(clsPreInvoice_ServiceCharge.SetPreInvoice_Consolidated(typDebtor, typInvoice, dtvCharges, 2, typConnection))
+        Assert.Contains("clsPreInvoice_ServiceCharge_1", typConnection.chlHandler.GetMessageHistory())
+
+        ' Only SC0001 is on the pre-invoice, which totals its 66.00.
+        Dim typLine As cls_FMS_PreInvoiceLines = Assert.Single(typInvoice.InvoiceLines)
+        Assert.Equal("SC0001", typLine.TextField1)
+        Assert.Equal(2, typLine.InvoiceSublines.Length)
+        Assert.Equal(66.0, typInvoice.TotalAmount)
+        Assert.Equal(6.0, typInvoice.TotalTax)
+        Assert.True(clsPreInvoice_ServiceCharge.UpdateServiceChargeFinancialStatus(typInvoice, typConnection, 0))
+        Assert.Equal({lPreInvoicedID, 0L, lReadyID}, typConnection.dbcConnector.GetDataTable("SELECT [StatusID] FROM [WMS_ServiceCharge] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray())
     End Sub
 
     <Fact>

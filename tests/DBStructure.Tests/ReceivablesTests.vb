@@ -153,6 +153,7 @@ Public Class ReceivablesTests
         AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "DISTRIBUTED", eReconciliationExtraStatus.Distributed)
         AddParam(typConnection, "GL_MATRIX_NAME", "BANK_REC_TAX_INCOME", 0)
         AddParam(typConnection, "GL_MATRIX_NAME", "BANK_REC_TAX_EXPENSE", 0)
+        AddParam(typConnection, "RECONCILIATION_EXTRA_TYPE", "EXPENSE", eReconciliationExtraType.Expense)
         Return dicTypes
     End Function
 
