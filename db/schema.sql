@@ -3231,6 +3231,7 @@ CREATE TABLE [StockOrder] (
     [SellExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [StatusID] INT NOT NULL DEFAULT 0,
     [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
     [ETADate] DATETIME NULL,
     [Instructions] NVARCHAR(255) NULL,
     [OrderNotes] NVARCHAR(255) NULL,
@@ -4507,6 +4508,7 @@ CREATE TABLE [CustomerOrder] (
     [DispatchBinID] INT NOT NULL DEFAULT 0,
     [OperationalStatusID] INT NOT NULL DEFAULT 0,
     [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
     [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
     [OrderPrinted] INT NOT NULL DEFAULT 0,
     [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
@@ -9652,6 +9654,51 @@ CREATE TABLE [WMS_ServiceChargeLine] (
     [ChargeZoneID] INT NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL,
     [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Service credits a warehouse gives a debtor against its charges, with their lines, that invoice runs take onto pre-invoices
+CREATE TABLE [WMS_ServiceCredit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceCreditNo] NVARCHAR(20) NOT NULL DEFAULT '',
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [CreditDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(50) NOT NULL DEFAULT '',
+    [CreditScopeID] INT NOT NULL DEFAULT 0,
+    [InvoiceRefID] INT NOT NULL DEFAULT 0,
+    [DocumentRefTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentRefID] INT NOT NULL DEFAULT 0,
+    [DocumentNo] NVARCHAR(50) NOT NULL DEFAULT '',
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NOT NULL DEFAULT '',
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EnteredByUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [ManualTaxFlag] INT NOT NULL DEFAULT 0,
+    [CalculatedTax] FLOAT NULL
+)
+GO
+CREATE TABLE [WMS_ServiceCreditLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ServiceCreditID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DebitLine] INT NOT NULL DEFAULT 0,
+    [DocumentRefTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentRefID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
 )
 GO
 -- Replacement invoices: the invoice an invoice replaces, and why.

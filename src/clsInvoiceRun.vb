@@ -285,7 +285,7 @@ Public Class clsInvoiceRun
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                ' No matching run leaves lRunTypeID at 0, and 0 is still passed to GetParamID
+                ' No matching run leaves lRunTypeID at 0, and 0 is still passed to GetParamClass
                 ' below.
                 Case TrueFalseErrorType.True
 
@@ -293,7 +293,7 @@ Public Class clsInvoiceRun
                     lRunTypeID = dtsDataset.Tables(0).Rows(0).Item("RunTypeID")
             End Select
 
-            GetInvoiceRunType = typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.ID, lRunTypeID, ManageParameters.SearchParam_SortByTypes.ID)
+            GetInvoiceRunType = typConnection.prmParameters.GetParamClass("INVOICE_RUN_TYPE", lRunTypeID).NumField1
 
         Catch ex As Exception
             ' After an exception the function returns the default enum value, since no result was

@@ -112,6 +112,47 @@ Public Class PreInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub WarehouseInvoiceRunTurnsAPreInvoiceIntoANumberedInvoiceAndMarksItsChargesInvoiced()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lReadyID, lPreInvoicedID As Long
+        AddServiceChargeSetUp(typConnection, lReadyID, lPreInvoicedID)
+        Dim lInvoicedID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "INVOICED", 5)
+        clsWMS_Variables.Initialise(typConnection)
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "CREDIT_NOTES", "FMS_InvoiceHeader", "InvoiceNo", "CRN")
+        Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", 1)
+        AddParam(typConnection, "INVOICE_RECORD_TYPE", "CRN", 2)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        ' Warehouse 2 raises the debtors' admin fees (none is priced for this debtor).
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'ADMIN_FEE_WAREHOUSE', 2)"))
+        Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "WMS").ID
+        Assert.True(clsInvoiceRun.InsertFMS_InvoiceRun(New cls_FMS_InvoiceRun With {.RunNo = "RUN-4", .RunTypeID = lRunTypeID, .RunDate = #3/31/2026#, .FromDate = #3/1/2026#, .UpToDate = #3/31/2026#}, typConnection))
+        Dim lRunID As Long = clsInvoiceRun.GetFMS_InvoiceRun(" WHERE [RunNo] = 'RUN-4'", typConnection).ID
+        Dim typPreInvoice As New cls_FMS_PreInvoiceHeader With {.CustID = 7, .CustCode = "D007", .CustName = "Acme Stores", .DateField1 = #3/31/2026#, .Type_InvCred = lInvoiceTypeID, .ConsolidateInv = DBConnector.YesNoType.Yes, .NumField10 = lRunTypeID, .SubTotal = 60, .TotalTax = 6, .TotalAmount = 66}
+        Assert.True(clsPreInvoiceHeader.InsertFMS_PreInvoiceHeader(typPreInvoice, typConnection))
+        Dim lPreInvoiceID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_PreInvoiceHeader]").Rows(0)(0))
+        Dim lChargeID As Long = AddServiceCharge(typConnection, "SC0007", lReadyID, 60, {40D, 20D})
+        Assert.True(clsPreInvoice_ServiceCharge.AddToConsolidatedPreInvoice(lChargeID, lPreInvoiceID, typConnection))
+
+        Assert.True(clsInvoice.CreateInvoice(lRunID, #3/31/2026#, {New cls_InvoiceInfo With {.ID = lPreInvoiceID, .ConsolidateInv = DBConnector.YesNoType.Yes}}, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim rowInvoice As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID], [InvoiceNo] FROM [FMS_InvoiceHeader]").Rows)
+        Assert.Equal("INV0001", CStr(rowInvoice("InvoiceNo")))
+        Dim typInvoice As cls_FMS_InvoiceHeader = clsInvoiceHeader.GetFMS_InvoiceHeader(CLng(rowInvoice("ID")), typConnection)
+        Assert.Equal(#3/31/2026#, typInvoice.DateField1)
+        Assert.Equal(66.0, typInvoice.TotalAmount)
+        Dim rowLine As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID], [TextField1] FROM [FMS_InvoiceLines] WHERE [InvoiceHeaderID] = " & typInvoice.ID).Rows)
+        Assert.Equal("SC0007", CStr(rowLine("TextField1")))
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_InvoiceSubLines] WHERE [InvoiceLineID] = " & CLng(rowLine("ID"))).Rows.Count)
+        ' The charge is invoiced on the new invoice, and the pre-invoice is gone.
+        Dim rowCharge As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [StatusID], [InvoiceID] FROM [WMS_ServiceCharge]").Rows(0)
+        Assert.Equal(lInvoicedID, CLng(rowCharge("StatusID")))
+        Assert.Equal(typInvoice.ID, CLng(rowCharge("InvoiceID")))
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_PreInvoiceHeader]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AssetDepreciationIsRecordedWithItsTransactionAndSummedOverTheYears()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For nType As Integer = 1 To 6
