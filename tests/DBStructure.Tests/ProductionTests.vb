@@ -269,4 +269,90 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>
+    ''' A card for 200 of paint in a warehouse whose work in progress is bin WIP (lBins(1)), with a pick job for 120 of resin from lot R1
+    ''' in bin A01 (lBins(0), 500 there), issued. Seeds the batch pick job statuses. Returns the issued job.
+    ''' </summary>
+    Private Shared Function SeedIssuedResinPick(typConnection As clsConnectionVars, ByRef lResin As Long, ByRef lBins() As Long, ByRef typCard As cls_FML_BatchCard) As cls_FML_BatchPickJob
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
+        For Each eStatus As eBatchPickJobStatus In {eBatchPickJobStatus.PickGenerated, eBatchPickJobStatus.Issued}
+            Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('BATCH_PICK_JOB_STATUS', @Code, @Code, @Value, @Value)", New Hashtable From {{"@Code", eStatus.ToString}, {"@Value", CInt(eStatus)}}))
+        Next
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        lResin = SeedProduct(typConnection, "RESIN")
+        ReDim lBins(1)
+        For i As Integer = 0 To 1
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code]) VALUES (@Code)", New Hashtable From {{"@Code", {"A01", "WIP"}(i)}}))
+            lBins(i) = dbc.Identity
+        Next
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [WIPBinLocationID]) VALUES ('MAIN', 'Main', @WIP)", New Hashtable From {{"@WIP", lBins(1)}}))
+        Dim lWarehouseID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("UPDATE [WMS_BinLocation] SET [WarehouseID] = @WH", New Hashtable From {{"@WH", lWarehouseID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, @WH, 500)", New Hashtable From {{"@ProductID", lResin}, {"@WH", lWarehouseID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, @WH, 'R1', @BinID, 500)",
+                                New Hashtable From {{"@ProductID", lResin}, {"@WH", lWarehouseID}, {"@BinID", lBins(0)}}))
+        Dim lBatchBinID As Long = dbc.Identity
+        typCard = New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = lWarehouseID, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        Dim typJob As New cls_FML_BatchPickJob With {.BatchCardID = typCard.ID, .WarehouseID = lWarehouseID, .PickDate = #1/6/2027#, .PickQty = 200, ._BatchNumber = typCard.BatchNumber,
+                                                     .StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.PickGenerated)}
+        ' The resin is picked in kilograms, its stock unit.
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, 9, 1)", New Hashtable From {{"@ProductID", lResin}}))
+        typJob.PickJobLines.Add(New cls_FML_BatchPickJobLine With {.LineNumber = "1", .ProductID = lResin, .ProductUOMID = dbc.Identity, .MixName = "Mix", .Quantity = 120, .SOHQuantity = 120, .NeededQty = 120, .NeededSOHQty = 120, ._UOMConvQty = 1})
+        typJob.PickJobLines(0).BatchBinLines.Add(New cls_FML_BatchPickJobBatchBin With {.SerialBatch = "R1", .BinLocationID = lBins(0), .ProdWHBatchBinID = lBatchBinID, .Quantity = 120})
+        Assert.True(clsBatchPickJob.InsertFML_BatchPickJob(typJob, False, False, typConnection))
+
+        ' The picker confirms the pick.
+        typJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Issued)
+        Assert.True(clsBatchPickJob.UpdateFML_BatchPickJob(typJob, True, False, typConnection))
+        Return typJob
+    End Function
+
+    ''' <summary>A product's stock in a bin, over all its lots.</summary>
+    Private Shared Function StockInBin(typConnection As clsConnectionVars, lProductID As Long, lBinID As Long) As Decimal
+        Return CDec(typConnection.dbcConnector.GetDataSet("SELECT ISNULL(SUM([SOHQty]), 0) FROM [WMS_ProdWHBatchBin] WHERE [ProductID] = @ProductID AND [BinLocationID] = @BinID",
+                                                          New Hashtable From {{"@ProductID", lProductID}, {"@BinID", lBinID}}).Tables(0).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub IssuedBatchPickJobMovesTheLotIntoWorkInProgressAndLogsItAsUsed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long, lBins() As Long = Nothing, typCard As cls_FML_BatchCard = Nothing
+
+        SeedIssuedResinPick(typConnection, lResin, lBins, typCard)
+
+        Assert.Equal(380D, StockInBin(typConnection, lResin, lBins(0)))
+        Assert.Equal(120D, StockInBin(typConnection, lResin, lBins(1)))
+        Dim typUsed As cls_FML_BatchCardPartsUsed = clsBatchCardPartsUsed.Populate_FML_BatchCardPartsUsed(clsBatchCardPartsUsed.GetFML_BatchCardPartsUsed(typCard.ID, typConnection).Tables(0).DefaultView, typConnection)
+        Assert.Equal("R1", typUsed.SerialBatch)
+        Assert.Equal(120D, typUsed.PickedQty)
+        Dim rowCard As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ActivePickJobID], [PickedQty] FROM [FML_BatchCard] WHERE [ID] = " & typCard.ID).Tables(0).Rows(0)
+        Assert.Equal(0L, CLng(rowCard("ActivePickJobID")))
+        Assert.Equal(200.0, CDbl(rowCard("PickedQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReversedPickPutsTheLotBackAndReservesItAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long, lBins() As Long = Nothing, typCard As cls_FML_BatchCard = Nothing
+        Dim typJob As cls_FML_BatchPickJob = SeedIssuedResinPick(typConnection, lResin, lBins, typCard)
+
+        Assert.True(clsBatchPickJob.ReversePick(typJob.ID, typConnection))
+
+        Assert.Equal(500D, StockInBin(typConnection, lResin, lBins(0)))
+        Assert.Equal(0D, StockInBin(typConnection, lResin, lBins(1)))
+        Assert.Equal(120D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lBins(0)).Tables(0).Rows(0)(0)))
+        ' The job is open again; the card has nothing picked and the job is its active one.
+        Assert.Equal(clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.PickGenerated), clsBatchPickJob.GetFML_BatchPickJob(typJob.ID, typConnection).StatusID)
+        Dim rowCard As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ActivePickJobID], [PickedQty] FROM [FML_BatchCard] WHERE [ID] = " & typCard.ID).Tables(0).Rows(0)
+        Assert.Equal(typJob.ID, CLng(rowCard("ActivePickJobID")))
+        Assert.Equal(0.0, CDbl(rowCard("PickedQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
