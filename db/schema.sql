@@ -11323,6 +11323,34 @@ VALUES ('grdStockPutawayBatchBin',
     WHERE PBB.[PutAwayID] = %PutAwayID%',
     'PBB.[ID]', 0, 0, 0, 0, 0, 'The batches and bins of one put-away', 'Put-away batches')
 GO
+-- Stored statement grdPlanBatchCards (clsMasterBatchPlanning.LoadSchedulesToGrid, LoadMasterBatchScheduleToGrid): the shift
+-- schedules of batch cards, each with its card, product, work centre, shift and unit; %WhereClause% names the cards by BatchCardID.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdPlanBatchCards',
+    'SELECT * FROM (SELECT BCP.[ID], BCP.[BatchCardID], BC.[BatchNumber], BC.[ProductID], Product.[Code] AS [ProductCode],
+        Product.[LongDescription] AS [ProductDescription], BCP.[WorkCentreID], WC.[Code] AS [WorkCentreCode], BCP.[ShiftID],
+        Shift.[Code] AS [ShiftCode], BCP.[ShiftStartDate], BCP.[BatchDateTime], BCP.[DurationHours], BCP.[Quantity], BCP.[UOMID],
+        UOM.[Code] AS [UOMCode]
+    FROM [FML_BatchCardPlan] BCP
+    LEFT JOIN [FML_BatchCard] BC ON BC.[ID] = BCP.[BatchCardID]
+    LEFT JOIN [Product] ON Product.[ID] = BC.[ProductID]
+    LEFT JOIN [MFG_WorkCentre] WC ON WC.[ID] = BCP.[WorkCentreID]
+    LEFT JOIN [Shift] ON Shift.[ID] = BCP.[ShiftID]
+    LEFT JOIN [Param] UOM ON UOM.[ID] = BCP.[UOMID]) AS [PlanBatchCards] %WhereClause%',
+    '[BatchDateTime], [BatchNumber]', 0, 0, 0, 0, 0, 'The shift schedules of the batch cards that %WhereClause% names', 'Batch card schedules')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
+VALUES ('grdPlanBatchCards', 'ID', '', '', 0, 0),
+       ('grdPlanBatchCards', 'BatchNumber', 'Batch', '', 1, 80),
+       ('grdPlanBatchCards', 'ProductCode', 'Product', '', 2, 90),
+       ('grdPlanBatchCards', 'ProductDescription', 'Description', '', 3, 180),
+       ('grdPlanBatchCards', 'WorkCentreCode', 'Work centre', '', 4, 80),
+       ('grdPlanBatchCards', 'ShiftCode', 'Shift', '', 5, 60),
+       ('grdPlanBatchCards', 'BatchDateTime', 'Start', 'g', 6, 120),
+       ('grdPlanBatchCards', 'DurationHours', 'Hours', 'N2', 7, 60),
+       ('grdPlanBatchCards', 'Quantity', 'Quantity', 'N2', 8, 80),
+       ('grdPlanBatchCards', 'UOMCode', 'Unit', '', 9, 50)
+GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
 -- Senders and receivers' names, contacts and notes by language (shared with transport).

@@ -407,12 +407,11 @@ Public Class clsPackageNumber
 
         Try
 
-            ' The status written is the parameter value returned with ReturnTypes.Code for the
-            ' given enum member.
+            ' The status written is the ID of the status row for the given enum member.
             GetSQL_UpdatePackageNumberStatus = " UPDATE WMS_PackageNumber SET StatusID = " _
                 & clsPackageNumberStatusVar.GetValue(eStatus, _
                                                      typConnection,
-                                                     ManageParameters.ReturnTypes.Code)
+                                                     ManageParameters.ReturnTypes.ID)
 
             ' ReservedUserID is set only when reserving. Any other status change leaves the
             ' previous user in place.
@@ -822,7 +821,7 @@ Public Class clsPackageNumber
             ' rows the database yields first.
             strSQL = "SELECT TOP " & iNumPallets & " ID "
             strSQL &= " FROM WMS_PackageNumber "
-            strSQL &= " WHERE StatusID = " & clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection, ManPar.ReturnTypes.Code)
+            strSQL &= " WHERE StatusID = " & clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection, ManPar.ReturnTypes.ID)
             ' lstPrefix always holds at least one entry by this point, so the prefix filter is
             ' always applied.
             If lstPrefix.Count > 0 Then
@@ -868,7 +867,7 @@ Public Class clsPackageNumber
             strSQL = "SELECT COUNT(*) AS Available "
             strSQL &= " FROM WMS_PackageNumber "
             strSQL &= " WHERE PackageTypeID = " & lPackageType
-            strSQL &= " AND StatusID = " & clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection, ManPar.ReturnTypes.Code)
+            strSQL &= " AND StatusID = " & clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection, ManPar.ReturnTypes.ID)
 
             'Get the DataSet
             dtsResults = typConnection.dbcConnector.GetDataSet(strSQL)

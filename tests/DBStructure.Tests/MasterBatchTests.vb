@@ -107,9 +107,8 @@ Public Class MasterBatchTests
         Assert.Equal("clsMasterBatch_4", typConnection.chlHandler.GetMessageHistory().Split({" "c}, 3).Last.Trim)
     End Sub
 
-    <Fact>
-    Public Sub MasterBatchIsScheduledOntoItsWorkCentresShifts()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+    ''' <summary>A master batch (NewMasterBatch) whose work centre works a day shift DAY, 8:00-16:30 Monday to Friday, scheduled from Monday 1 February 2027.</summary>
+    Private Shared Function ScheduledMasterBatch(typConnection As clsConnectionVars) As cls_FML_MasterBatch
         Dim typShift As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 8:00:00 AM#, .EndTime = #1/1/1900 4:30:00 PM#, .BreakMinutes = 30, .Active = YesNoType.Yes,
             .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
         Assert.True(clsShift.InsertShift(typShift, typConnection))
@@ -122,6 +121,14 @@ Public Class MasterBatchTests
         typPlanner.DatePossibleStart = #2/1/2027#
 
         Assert.True(typPlanner.AllocateMasterBatchSchedule(typConnection))
+        Return typMaster
+    End Function
+
+    <Fact>
+    Public Sub MasterBatchIsScheduledOntoItsWorkCentresShifts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Dim typMaster As cls_FML_MasterBatch = ScheduledMasterBatch(typConnection)
 
         ' 300 at 100 an hour: three hours on Monday's shift, from 8:00.
         Dim dtPlans As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [BatchCardID], [BatchDateTime], [DurationHours], [Quantity] FROM [FML_BatchCardPlan] ORDER BY [BatchDateTime]").Tables(0)
@@ -130,6 +137,28 @@ Public Class MasterBatchTests
         Assert.Equal(3.0, dtPlans.Rows.Cast(Of DataRow).Sum(Function(r) CDbl(r("DurationHours"))), 3)
         Assert.Equal(#2/1/2027 8:00:00 AM#, CDate(dtPlans.Rows(0)("BatchDateTime")))
         Assert.Equal(#2/1/2027 8:00:00 AM#, clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection).ScheduleStartDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub MasterBatchSchedulesAreListedInTheirGrid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typMaster As cls_FML_MasterBatch = ScheduledMasterBatch(typConnection)
+
+        Using grdSchedules As New ICSGrid.XtraDBGrid
+            Assert.True(clsMasterBatchPlanning.LoadMasterBatchScheduleToGrid(typMaster.ID, grdSchedules, typConnection))
+
+            Dim dtvRows As DataView = CType(grdSchedules.DataSource, DataView)
+            Assert.Equal(2, dtvRows.Count)
+            Dim arrCards As String() = typConnection.dbcConnector.GetDataSet("SELECT [BatchNumber] FROM [FML_BatchCard] WHERE [MasterBatchID] = " & typMaster.ID & " ORDER BY [BatchNumber]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray
+            Assert.Equal(arrCards, dtvRows.Cast(Of DataRowView).Select(Function(r) r("BatchNumber").ToString).OrderBy(Function(s) s).ToArray)
+            Assert.All(dtvRows.Cast(Of DataRowView), Sub(r)
+                                                          Assert.Equal("PAINT", r("ProductCode").ToString)
+                                                          Assert.Equal("MIX1", r("WorkCentreCode").ToString)
+                                                          Assert.Equal("DAY", r("ShiftCode").ToString)
+                                                      End Sub)
+            Assert.Equal(#2/1/2027 8:00:00 AM#, CDate(dtvRows(0)("BatchDateTime")))
+        End Using
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

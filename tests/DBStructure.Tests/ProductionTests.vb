@@ -269,6 +269,46 @@ Public Class ProductionTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PickJobReservesPackageNumbersForTheCardsPallets()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
+        ' Paint is made in litres and goes on pallets of 100, the pallet being the unit of the master unit type; three package numbers are free.
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('UOM_TYPE', 'MASTER', 'Master', 1)"))
+        Dim lMasterTypeID As Long = dbc.Identity
+        Dim lUnits(1) As Long
+        For i As Integer = 0 To 1
+            Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('UNIT_OF_MEASURE', @Code, @Code, @TypeID)", New Hashtable From {{"@Code", {"L", "PLT"}(i)}, {"@TypeID", {0L, lMasterTypeID}(i)}}))
+            lUnits(i) = dbc.Identity
+            Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, @Qty)", New Hashtable From {{"@ProductID", lPaint}, {"@UOMID", lUnits(i)}, {"@Qty", {1, 100}(i)}}))
+        Next
+        Dim lAvailableID As Long = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection, ManageParameters.ReturnTypes.ID))
+        For Each sNumber As String In {"PN1", "PN2", "PN3"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PackageNumber] ([PackageNumber], [StatusID]) VALUES (@Number, @StatusID)", New Hashtable From {{"@Number", sNumber}, {"@StatusID", lAvailableID}}))
+        Next
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .UOMID = lUnits(0), .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        Dim typJob As New cls_FML_BatchPickJob With {.BatchCardID = typCard.ID, .WarehouseID = 3, .PickDate = #1/6/2027#, .PickQty = 200, ._BatchNumber = typCard.BatchNumber,
+                                                     ._BatchCard = typCard, ._ReservePackageNumbers = True}
+        typJob.PickJobLines.Add(New cls_FML_BatchPickJobLine With {.LineNumber = "1", .ProductID = lResin, .MixName = "Mix", .Quantity = 120, .SOHQuantity = 120, .NeededQty = 120, .NeededSOHQty = 120, ._UOMConvQty = 1})
+
+        Assert.True(clsBatchPickJob.InsertFML_BatchPickJob(typJob, False, False, typConnection))
+
+        ' Two pallets: two numbers are reserved for the card, one stays free.
+        Dim lReservedID As Long = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Reserved, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim dtReserved As DataTable = dbc.GetDataSet("SELECT N.[StatusID] FROM [FML_BatchCardPackage] P INNER JOIN [WMS_PackageNumber] N ON N.[ID] = P.[PackageNumberID] WHERE P.[BatchCardID] = " & typCard.ID).Tables(0)
+        Assert.Equal({lReservedID, lReservedID}, dtReserved.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray)
+        Assert.Equal(1, clsPackageNumber.GetAvailablePackageNumbers(0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>
     ''' A card for 200 of paint in a warehouse whose work in progress is bin WIP (lBins(1)), with a pick job for 120 of resin from lot R1
     ''' in bin A01 (lBins(0), 500 there), issued. Seeds the batch pick job statuses. Returns the issued job.
