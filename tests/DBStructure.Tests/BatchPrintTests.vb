@@ -4,6 +4,38 @@ Imports System.IO
 ''' <summary>Manufacturing's printouts: batch card labels and the forms batch, on the stand-in database.</summary>
 Public Class BatchPrintTests
 
+    ''' <summary>
+    ''' Runs actPrint as a super user, who sees each page's markup before the preview: returns that markup and closes the
+    ''' preview, setting bPreviewShown when it came.
+    ''' </summary>
+    Private Shared Function PreviewMarkup(typConnection As clsConnectionVars, actPrint As Action, ByRef bPreviewShown As Boolean) As String
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Dim sMarkup As String = Nothing
+        Dim bShown As Boolean
+        Dim hdlIdle As EventHandler = Sub()
+                                          For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog Then
+                                                  bShown = True
+                                                  frmOpen.Close()
+                                              ElseIf frmOpen.Text = "Page markup" AndAlso sMarkup Is Nothing Then
+                                                  sMarkup = frmOpen.Controls.OfType(Of Windows.Forms.TextBox).Single().Text
+                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.Cancel
+                                              End If
+                                          Next
+                                      End Sub
+        AddHandler Windows.Forms.Application.Idle, hdlIdle
+        Try
+            actPrint()
+        Finally
+            RemoveHandler Windows.Forms.Application.Idle, hdlIdle
+        End Try
+        bPreviewShown = bShown
+        Return sMarkup
+    End Function
+
     <Fact>
     Public Sub BatchCardLabelsPrintOnePageACompletion()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -20,30 +52,8 @@ Public Class BatchPrintTests
         Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "BatchCardLabels", .LastUpdated = Now,
             .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %BatchNumber% %SerialBatch% %ActualQty%</LABEL></HEADER><FOOTER HEIGHT=""5""/></REPORT>",
             .SQL_Statement = "<|START|=Table>SELECT P.[Code] AS ProductCode, P.[LongDescription] AS ProductDesc, P.[Code] AS Barcode, BC.[BatchNumber], FML_BatchCardCompletion.[SerialBatch], FML_BatchCardCompletion.[UseByDate], FML_BatchCardCompletion.[MfgDate], FML_BatchCardCompletion.[ActualQty], P.[TraceabilityID] FROM [FML_BatchCardCompletion] INNER JOIN [FML_BatchCard] BC ON BC.[ID] = FML_BatchCardCompletion.[BatchCardID] INNER JOIN [Product] P ON P.[ID] = FML_BatchCardCompletion.[ProductID] WHERE FML_BatchCardCompletion.[BatchCardID] = %BatchCardID% %WhereCondition%<|END|>"}, typConnection))
-        ' A super user sees each label's markup before the preview.
-        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
-        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
-        Print_Preview.PrintPreview.ErrorException = Nothing
-        Dim sMarkup As String = Nothing
         Dim bPreviewShown As Boolean
-        Dim hdlIdle As EventHandler = Sub()
-                                          For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
-                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog Then
-                                                  bPreviewShown = True
-                                                  frmOpen.Close()
-                                              ElseIf frmOpen.Text = "Page markup" AndAlso sMarkup Is Nothing Then
-                                                  sMarkup = frmOpen.Controls.OfType(Of Windows.Forms.TextBox).Single().Text
-                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.Cancel
-                                              End If
-                                          Next
-                                      End Sub
-        AddHandler Windows.Forms.Application.Idle, hdlIdle
-
-        Try
-            clsBatchCardLabelPrint.PrintBatchCardLabels(lCardID, typConnection, bSuppressErrors:=True)
-        Finally
-            RemoveHandler Windows.Forms.Application.Idle, hdlIdle
-        End Try
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardLabels(lCardID, typConnection, bSuppressErrors:=True), bPreviewShown)
 
         ' One label a completion, each with the card's number and the completion's lot.
         Dim sPages() As String = sMarkup.Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
@@ -52,6 +62,39 @@ Public Class BatchPrintTests
         Assert.Contains("PAINT B0001 L2", sPages(1))
         Assert.True(bPreviewShown)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BatchCardLabelsAheadOfCompletionAreMadeFromTheCard()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lLitre As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "L", 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('PAINT', 'White paint')"))
+        Dim lPaint As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 1)", New Hashtable From {{"@ProductID", lPaint}, {"@UOMID", lLitre}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('RESIN', 'Resin')"))
+        Dim lResin As Long = dbc.Identity
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .UOMID = lLitre, .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)),
+                                                   .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .ScheduledEndDate = #1/6/2027 4:00:00 PM#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        Dim lCardID As Long = typCard.ID
+        ' The sheet's layout and data, with the allergens column; the card has no completions yet.
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "BatchCardSheets", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %BatchNumber% %ActualQty% %UOMCode% [%Allergens%]</LABEL></HEADER><FOOTER HEIGHT=""5""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT P.[Code] AS ProductCode, P.[LongDescription] AS ProductDesc, P.[Code] AS Barcode, BC.[BatchNumber], '' AS UOMCode, FML_BatchCardCompletion.[SerialBatch], FML_BatchCardCompletion.[UseByDate], FML_BatchCardCompletion.[MfgDate], FML_BatchCardCompletion.[ActualQty], P.[TraceabilityID], '' AS Allergens FROM [FML_BatchCardCompletion] INNER JOIN [FML_BatchCard] BC ON BC.[ID] = FML_BatchCardCompletion.[BatchCardID] INNER JOIN [Product] P ON P.[ID] = FML_BatchCardCompletion.[ProductID] WHERE FML_BatchCardCompletion.[BatchCardID] = %BatchCardID% %WhereCondition%<|END|>"}, typConnection))
+
+        Dim bPreviewShown As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardSheets(lCardID, typConnection, iNumLabels:=2, bSuppressErrors:=True), bPreviewShown)
+
+        ' Two sheets, each with the card's product, number, planned quantity and unit; the product has no allergens.
+        Dim sPages() As String = sMarkup.Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sPages.Length)
+        Assert.All(sPages, Sub(sPage) Assert.Contains("PAINT B0001 200.00 L []", sPage))
+        Assert.True(bPreviewShown)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

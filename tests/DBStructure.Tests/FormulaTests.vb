@@ -55,6 +55,23 @@ Public Class FormulaTests
     End Sub
 
     <Fact>
+    Public Sub FormulaKeepsTheHistoryOfItsEntryAndUpdates()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFormula As cls_FML_Formula = SavePaintFormula(typConnection, SeedProduct(typConnection, "PAINT"), SeedProduct(typConnection, "RESIN"), SeedProduct(typConnection, "SOLVENT"), 0D)
+        typFormula.Description = "Paint, gloss"
+
+        Assert.True(clsFormula.UpdateFML_Formula(typFormula, False, typConnection))
+
+        Dim typEntered As cls_FML_FormulaHistory = clsFormulaHistory.GetFML_FormulaHistory(" WHERE [FormulaID] = " & typFormula.ID & " AND [Action] = " & CInt(eFormulaHistoryAction.Create), typConnection)
+        Dim typUpdated As cls_FML_FormulaHistory = clsFormulaHistory.GetFML_FormulaHistory(" WHERE [FormulaID] = " & typFormula.ID & " AND [Action] = " & CInt(eFormulaHistoryAction.Update), typConnection)
+        Assert.True(typEntered.ID > 0)
+        Assert.True(typUpdated.ID > typEntered.ID)
+        Assert.Equal(typConnection.chlHandler.UserID, typUpdated.UserID)
+        Assert.Equal(typUpdated.FormulaID, clsFormulaHistory.GetFML_FormulaHistory(typUpdated.ID, typConnection).FormulaID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub StockRequiredForAnOrderAddsWastageAndSetsItAgainstStock()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
