@@ -311,9 +311,9 @@ Public Class ProductionTests
 
     ''' <summary>
     ''' A card for 200 of paint in a warehouse whose work in progress is bin WIP (lBins(1)), with a pick job for 120 of resin from lot R1
-    ''' in bin A01 (lBins(0), 500 there), issued. Seeds the batch pick job statuses. Returns the issued job.
+    ''' in bin A01 (lBins(0), 500 there), issued unless bIssue is False. Seeds the batch pick job statuses. Returns the job.
     ''' </summary>
-    Private Shared Function SeedIssuedResinPick(typConnection As clsConnectionVars, ByRef lResin As Long, ByRef lBins() As Long, ByRef typCard As cls_FML_BatchCard) As cls_FML_BatchPickJob
+    Private Shared Function SeedIssuedResinPick(typConnection As clsConnectionVars, ByRef lResin As Long, ByRef lBins() As Long, ByRef typCard As cls_FML_BatchCard, Optional bIssue As Boolean = True) As cls_FML_BatchPickJob
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
         TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
@@ -346,6 +346,7 @@ Public Class ProductionTests
         typJob.PickJobLines(0).BatchBinLines.Add(New cls_FML_BatchPickJobBatchBin With {.SerialBatch = "R1", .BinLocationID = lBins(0), .ProdWHBatchBinID = lBatchBinID, .Quantity = 120})
         Assert.True(clsBatchPickJob.InsertFML_BatchPickJob(typJob, False, False, typConnection))
 
+        If Not bIssue Then Return typJob
         ' The picker confirms the pick.
         typJob.StatusID = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", eBatchPickJobStatus.Issued)
         Assert.True(clsBatchPickJob.UpdateFML_BatchPickJob(typJob, True, False, typConnection))
@@ -374,6 +375,24 @@ Public Class ProductionTests
         Assert.Equal(0L, CLng(rowCard("ActivePickJobID")))
         Assert.Equal(200.0, CDbl(rowCard("PickedQty")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledPickJobReleasesItsBinsAndPutsTheCardBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long, lBins() As Long = Nothing, typCard As cls_FML_BatchCard = Nothing
+        Dim typJob As cls_FML_BatchPickJob = SeedIssuedResinPick(typConnection, lResin, lBins, typCard, bIssue:=False)
+
+        Assert.True(clsBatchPickJob.CancelBatchPickJob(typJob.ID, typConnection))
+
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lBins(0)).Tables(0).Rows(0)(0)))
+        Dim rowCard As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ActivePickJobID], [StatusID] FROM [FML_BatchCard] WHERE [ID] = " & typCard.ID).Tables(0).Rows(0)
+        Assert.Equal(0L, CLng(rowCard("ActivePickJobID")))
+        Assert.Equal(CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)), CLng(rowCard("StatusID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' The job is gone: a second cancel finds nothing.
+        Assert.False(clsBatchPickJob.CancelBatchPickJob(typJob.ID, typConnection))
+        Assert.EndsWith("clsBatchPickJob_1", typConnection.chlHandler.GetMessageHistory().Trim)
     End Sub
 
     <Fact>

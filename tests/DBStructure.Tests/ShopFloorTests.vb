@@ -137,4 +137,32 @@ Public Class ShopFloorTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BatchCardKeepsTheOverCompletionsAllowedOnIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
+        Dim lProducts(1) As Long
+        For i As Integer = 0 To 1
+            Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", {"PAINT", "RESIN"}(i)}}))
+            lProducts(i) = dbc.Identity
+        Next
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lProducts(0), .Quantity = 200, .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)),
+                                                   .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lProducts(1), .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        ' The supervisor let 230 be completed from lot R1 where 200 were required: 15% over.
+        typCard.OverCompLogEntries.Add(New cls_FML_BatchCardOverCompLog With {.DateLogged = #1/6/2027 3:00:00 PM#, .UserID = 7, .ProductID = lProducts(1), .SerialBatch = "R1",
+                                                                              .CompletionQty = 30, .TotalCompletionQty = 230, .RequiredQty = 200, .BatchOverCompPerc = 15, .OverallPercOver = 15})
+
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+
+        Dim typLog As cls_FML_BatchCardOverCompLog = clsBatchCardOverCompLog.GetFML_BatchCardOverCompLog(" WHERE [BatchCardID] = " & typCard.ID, typConnection)
+        Assert.Equal("R1", typLog.SerialBatch)
+        Assert.Equal(230.0, typLog.TotalCompletionQty)
+        Assert.Equal(15.0, typLog.BatchOverCompPerc)
+        Assert.Equal(7L, typLog.UserID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
