@@ -11,15 +11,15 @@ Public Class MasterBatchTests
 
     ''' <summary>
     ''' A master batch of 300 PAINT in two batch cards of 200 and 100, numbered M0001 and B0001..,
-    ''' entered, made by the PAINT formula's procedure on work centre MIX1; sets lResin.
+    ''' entered (or forecast), made by the PAINT formula's procedure on work centre MIX1; sets lResin.
     ''' </summary>
-    Private Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long, Optional lShiftID As Long = 0) As cls_FML_MasterBatch
+    Private Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long, Optional lShiftID As Long = 0, Optional bForecast As Boolean = False) As cls_FML_MasterBatch
         TestDatabase.AddAutoNumber(typConnection, "MASTER_BATCH", "FML_MasterBatch", "BatchNumber", "M")
         TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
         lResin = SeedProduct(typConnection, "RESIN")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
-        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
+        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(If(bForecast, eBatchCardStatus.Forecast, eBatchCardStatus.Entered), typConnection))
         Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
         Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
         Dim typProcedure As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2}
@@ -31,7 +31,7 @@ Public Class MasterBatchTests
         Dim typFMWorkCentre As New cls_FML_FMWorkCentre With {.FormulaID = typFormula.ID, .WorkCentreID = typCentre.ID, .IsDefault = YesNoType.Yes}
         Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(typFMWorkCentre, typConnection))
         Dim typMaster As New cls_FML_MasterBatch With {.ProductID = lPaint, .Quantity = 300, .ScheduleStartDate = #2/1/2027#, .ScheduleDueDate = #2/5/2027#, .Notes = "For the spring range",
-                                                       .StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Entered, ManageParameters.ReturnTypes.NumField1)}
+                                                       .StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", If(bForecast, eMasterBatchStatus.Forecast, eMasterBatchStatus.Entered), ManageParameters.ReturnTypes.NumField1)}
         Dim arrCards As New List(Of cls_FML_BatchCard)
         For Each decQuantity As Decimal In {200D, 100D}
             Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = decQuantity, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #2/1/2027#, .EnteredDate = #1/20/2027#,
@@ -105,6 +105,29 @@ Public Class MasterBatchTests
         ' A cancelled master batch cannot be cancelled again.
         Assert.False(clsMasterBatch.CancelMasterBatch(typMaster.ID, 0, typConnection, False))
         Assert.Equal("clsMasterBatch_4", typConnection.chlHandler.GetMessageHistory().Split({" "c}, 3).Last.Trim)
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmedForecastMasterBatchIsScheduledAndCommitsItsMaterials()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = NewMasterBatch(typConnection, lResin, bForecast:=True)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+
+        Assert.True(clsMasterBatch.ConfirmMasterBatch(typMaster.ID, typConnection))
+
+        Dim typRead As cls_FML_MasterBatch = clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection, True)
+        Assert.Equal(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Scheduled, ManageParameters.ReturnTypes.NumField1), typRead.StatusID)
+        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
+        Assert.All(typRead.BatchLines, Sub(c) Assert.Equal(lEnteredID, c.StatusID))
+        ' The resin of both cards (100 + 50) is committed in earnest now, no longer as forecast.
+        Dim rowStock As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [FcstMFGCommittedQty], [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)
+        Assert.Equal(0D, CDec(rowStock("FcstMFGCommittedQty")))
+        Assert.Equal(150D, CDec(rowStock("MFGCommittedQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' Only a forecast is confirmed.
+        Assert.False(clsMasterBatch.ConfirmMasterBatch(typMaster.ID, typConnection))
+        Assert.EndsWith("clsMasterBatch_5", typConnection.chlHandler.GetMessageHistory().Trim)
     End Sub
 
     ''' <summary>A master batch (NewMasterBatch) whose work centre works a day shift DAY, 8:00-16:30 Monday to Friday, scheduled from Monday 1 February 2027.</summary>
