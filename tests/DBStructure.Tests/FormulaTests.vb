@@ -132,6 +132,30 @@ Public Class FormulaTests
     End Sub
 
     <Fact>
+    Public Sub NewFormulaVersionCopiesItsActiveProceduresWithTheirLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT"), lResin As Long = SeedProduct(typConnection, "RESIN")
+        Dim typFormula As cls_FML_Formula = SavePaintFormula(typConnection, lPaint, lResin, SeedProduct(typConnection, "SOLVENT"), 0D)
+        Dim lProductType As Long = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.Product, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim typProcedure As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2, .Notes = "Mix in the big tank"}
+        typProcedure.ProcedureLines = {New cls_FML_ProcedureLine With {.LineNumber = 1, .LineTypeID = lProductType, .ProductID = lResin, .Quantity = 60}}
+        typProcedure.ProcedureFinProducts.Add(New cls_FML_ProcedureFinProduct With {.ProductID = lPaint, .UnitsPerHour = 100, .NumberOfPersons = 2})
+        Assert.True(clsProcedure.InsertFML_Procedure(typProcedure, typConnection))
+        Dim typVersion As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100, .UOMID = typFormula.UOMID,
+                                                    ._OriginalID = typFormula.ID, ._CopyProcedure = True, ._ExistProcedureID = -1}
+
+        Assert.True(clsFormula.InsertFML_Formula(typVersion, False, typConnection))
+
+        Dim typCopy As cls_FML_Procedure = clsProcedure.GetFML_Procedure(" WHERE [FormulaID] = " & typVersion.ID, typConnection)
+        Assert.True(typCopy.ID > typProcedure.ID)
+        Assert.Equal("Mix in the big tank", typCopy.Notes)
+        Assert.Equal(YesNoType.Yes, typCopy.DefaultEntry)
+        Assert.Equal({"RESIN"}, clsProcedureLine.GetProcedureLinesStruct(typCopy.ID, typConnection).Select(Function(l) l._ReferenceCode).ToArray)
+        Assert.Equal(100.0, clsProcedureFinProduct.GetFML_ProcedureFinProduct(" WHERE [ProcedureID] = " & typCopy.ID, typConnection).UnitsPerHour)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub FormulaCostsAreSavedWithTheFormulaAndListedWithTheirCodes()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lLabour As Long = TestDatabase.AddParam(typConnection, "PRODUCT_COST", "LABOUR", 0)
