@@ -1,4 +1,4 @@
-''' <summary>Customer orders (the warehouse's sales orders): saving an order with its lines and its stock commitment, its shipment details, and the exceptions its import left, on the stand-in database.</summary>
+''' <summary>Customer orders (the warehouse's sales orders): saving an order with its lines and its stock commitment, its extra charges and packages, its shipment details, and the exceptions its import left, on the stand-in database.</summary>
 Public Class CustomerOrderTests
 
     ''' <summary>The AUTO_NUMBER parameter CUSTOMER_ORDER that numbers customer orders: table, column, prefix, digits and starting number.</summary>
@@ -146,6 +146,44 @@ Public Class CustomerOrderTests
         Assert.True(typConnection.dbcConnector.ExecSQL(clsCustomerOrderImportException.GetSQL_Update_CustomerOrderImportExceptions_ClearAllByCustomerOrderID(7, typConnection)))
         Assert.False(clsCustomerOrderImportException.IsExistExceptions(7, typConnection))
         Assert.False(clsCustomerOrderImportException.IsExistAddressExceptions(7, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ExtraChargeIsSavedOnTheOrderAndReadBackWithItsCode()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddOrderNumbering(typConnection)
+        AddStockRow(typConnection)
+        Dim lServiceID As Long = TestDatabase.AddParam(typConnection, "SERVICE_CODE", "PALLET", 0)
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        typOrder.CustomerOrderExtraCharges = {New cls_CustomerOrderExtraCharges With {.ChargeID = lServiceID, .ChargeQuantity = 2, .ChargeRate = 15, .ChargeTotal = 30, .Description = "Pallet handling", .ManualOverride = DBConnector.YesNoType.Yes}}
+
+        Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+
+        Dim typRead As New cls_CustomerOrder With {.ID = typOrder.ID}
+        clsCustomerOrderExtraCharges.GetCustomerExtraChargesDataset(typRead, typConnection)
+        Dim typReadCharge As cls_CustomerOrderExtraCharges = typRead.CustomerOrderExtraCharges.Single()
+        Assert.Equal("PALLET", typReadCharge._ChargeCode)
+        Assert.Equal(2D, typReadCharge.ChargeQuantity)
+        Assert.Equal(30D, typReadCharge.ChargeTotal)
+        Assert.Equal(DBConnector.YesNoType.Yes, typReadCharge.ManualOverride)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PackagedStockGoesWithTheOrderAndIsReservedForIt()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddOrderNumbering(typConnection)
+        AddStockRow(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [WarehouseID]) VALUES ('PAL0001', 4)"))
+        Dim lPackageID As Long = typConnection.dbcConnector.Identity
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        typOrder.PackageLines.Add(New cls_CustomerOrderPackage With {.PackageID = lPackageID})
+
+        Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+
+        Assert.Equal(lPackageID, clsCustomerOrderPackage.GetCustomerOrderPackage(typOrder.ID, typConnection).Single().PackageID)
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [IsReserved] FROM [WMS_Package] WHERE [ID] = @ID", New Hashtable From {{"@ID", lPackageID}}).Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -1,4 +1,4 @@
-''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, and requests gathered into orders, on the stand-in database.</summary>
+''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, requests gathered into orders, and the product cost a receipt averages, on the stand-in database.</summary>
 Public Class PurchaseOrderDetailsTests
 
     ''' <summary>Runs SQL with parameters and returns the new row's ID.</summary>
@@ -110,6 +110,66 @@ Public Class PurchaseOrderDetailsTests
         Assert.True(clsPurchaseRequestToOrder.DeletePurchaseRequestToOrder(typGather.ID, typConnection))
         Assert.Equal(0L, clsPurchaseRequestToOrder.GetPurchaseRequestToOrder(typGather.ID, typConnection).ID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>
+    ''' The purchase order classes keep the inventory and purchasing preferences and the cost update methods in
+    ''' Shared fields, loaded once from the first database a process uses; each test has a database of its own.
+    ''' </summary>
+    Private Shared Sub ForgetPreferencesOfEarlierDatabases()
+        For Each typField As Reflection.FieldInfo In {GetType(clsPurchaseOrder).GetField("_typINVDefaults", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
+                                                     GetType(clsPurchaseOrder).GetField("_typPODefaults", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
+                                                     GetType(clsPurchaseOrderLine).GetField("_typProdPricingDefault", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
+                                                     GetType(clsCostUpdateMethodVar).GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)}
+            typField.SetValue(Nothing, Nothing)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptAveragesTheProductCostWithTheStockAlreadyHeldAndRevaluesOtherWarehouses()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ForgetPreferencesOfEarlierDatabases()
+        Try
+            PurchasingTests.SeedOrderNumbering(typConnection)
+            Dim lProductID As Long
+            Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
+            ' Costs are averaged on receipt (INVENTORY_PRICING's BUY_COST_UPDATE_METHOD).
+            Dim lAverageID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('COST_UPDATE_METHOD', 'AVG', 'Average', @Method)", New Hashtable From {{"@Method", CInt(eCostUpdateMethod.Average)}})
+            ProductTests.AddPreference(typConnection, "INVENTORY_PRICING", "BUY_COST_UPDATE_METHOD", lAverageID)
+            ' 24 units at 2.00 in the receiving warehouse 1 and 12 in warehouse 2.
+            Insert(typConnection, "INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @Date, 2)", New Hashtable From {{"@ProductID", lProductID}, {"@Date", Today.AddDays(-30)}})
+            Insert(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (0, @ProductID, 1, 24), (0, @ProductID, 2, 12)", New Hashtable From {{"@ProductID", lProductID}})
+            Dim typOrder As cls_PurchaseOrder = PurchasingTests.NewOrder(typConnection, lProductID, lUOMID)
+            Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+
+            ' 3 cartons of 12 arrive at 30.00 a carton: 36 units for 90.00.
+            typOrder._OrigStatusID = typOrder.StatusID
+            typOrder.StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection))
+            typOrder._IsReceipt = True
+            typOrder.ReceiptDate = Today
+            With typOrder.PurchaseOrderLines(0)
+                .UnitCost = 30
+                .LineExtendedCost = 90
+                .LocalExtendedCost = 90
+                .QtyReceived = 3
+            End With
+            typOrder.SubTotal = 90
+            typOrder.LocalSubTotal = 90
+
+            Assert.True(clsPurchaseOrder.UpdatePurchaseOrder(typOrder, False, typConnection))
+
+            ' (36 units held at 2.00 + 90.00) over 72 units.
+            Assert.Equal(2.25D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CostPrice] FROM [Product] WHERE [ID] = @ID", New Hashtable From {{"@ID", lProductID}}).Tables(0).Rows(0)(0)))
+            Assert.Equal(2.25D, Pricing.clsProductCost.GetProductCost(Today, lProductID, typConnection.chlHandler, typConnection.prmParameters).CostPrice)
+            Dim rowRevalue As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [WarehouseID], [SOHQty], [PrevCostPrice], [NewCostPrice] FROM [WMS_StockRevaluation] WHERE [PurchaseOrderID] = @ID", New Hashtable From {{"@ID", typOrder.ID}}).Tables(0).Rows.Cast(Of DataRow).Single()
+            Assert.Equal(2, CInt(rowRevalue("WarehouseID")))
+            Assert.Equal(12D, CDec(rowRevalue("SOHQty")))
+            Assert.Equal(2D, CDec(rowRevalue("PrevCostPrice")))
+            Assert.Equal(2.25D, CDec(rowRevalue("NewCostPrice")))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetPreferencesOfEarlierDatabases()
+        End Try
     End Sub
 
 End Class

@@ -1,4 +1,4 @@
-''' <summary>Sales orders: their extra charges, and orders edited in bulk (clsSalesOrderBulk: changed and deleted lines of a locked order and a new order), on the stand-in database.</summary>
+''' <summary>Sales orders: their extra charges and packages, and orders edited in bulk (clsSalesOrderBulk: changed and deleted lines of a locked order and a new order), on the stand-in database.</summary>
 Public Class SalesOrderTests
 
     ''' <summary>
@@ -83,6 +83,22 @@ Public Class SalesOrderTests
         Assert.Equal(DBConnector.YesNoType.Yes, typCharge._IsFreight)
         ' The order's freight cost charges are found by their charge type.
         Assert.Single(typConnection.dbcConnector.GetDataSet(clsSalesOrderExtraCharge.GetSQL_SalesOrderExtraCharge(typConnection, "WHERE SalesOrderID = " & typOrder.ID, "Freight_Cost")).Tables(0).Rows)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PackagedStockGoesWithTheOrderAndIsReservedForIt()
+        Dim lCartonID, lEnteredID As Long
+        Dim typConnection As clsConnectionVars = ConnectWithStock(lCartonID, lEnteredID)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [WarehouseID]) VALUES ('PAL0001', 4)"))
+        Dim lPackageID As Long = typConnection.dbcConnector.Identity
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(lEnteredID, lCartonID, 2)
+        typOrder.PackageLines.Add(New cls_SalesOrderPackage With {.PackageID = lPackageID})
+
+        Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+
+        Assert.Equal(lPackageID, clsSalesOrderPackage.GetSalesOrderPackage(typOrder.ID, typConnection).Single().PackageID)
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [IsReserved] FROM [WMS_Package] WHERE [ID] = @ID", New Hashtable From {{"@ID", lPackageID}}).Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
