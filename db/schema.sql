@@ -11971,6 +11971,18 @@ CREATE TABLE [SalesOrderBulkSlipDelivRun] (
     [DeliveryRunID] INT NOT NULL DEFAULT 0
 )
 GO
+-- A stock order line's received batches (shared with warehouse): a despatch docket takes a batch's receipt reference from
+-- the stock order that received it.
+CREATE TABLE [StockOrderBatch] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0
+)
+GO
 -- Customer orders: bulk pick slips, the log of changed fields, and the shipment details (packages) of an order
 -- (ReferenceTypeID, ReferenceID) with their labels.
 CREATE TABLE [CustomerOrderBulkSlip] (

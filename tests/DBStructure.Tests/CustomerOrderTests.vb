@@ -1,4 +1,4 @@
-''' <summary>Customer orders (the warehouse's sales orders): saving an order with its lines and its stock commitment, its extra charges and packages, its shipment details, and the exceptions its import left, on the stand-in database.</summary>
+''' <summary>Customer orders (the warehouse's sales orders): saving an order with its lines and its stock commitment, its extra charges and packages, its shipment details, the exceptions its import left, and its despatch docket saved as a PDF, on the stand-in database.</summary>
 Public Class CustomerOrderTests
 
     ''' <summary>The AUTO_NUMBER parameter CUSTOMER_ORDER that numbers customer orders: table, column, prefix, digits and starting number.</summary>
@@ -185,6 +185,22 @@ Public Class CustomerOrderTests
         Assert.Equal(lPackageID, clsCustomerOrderPackage.GetCustomerOrderPackage(typOrder.ID, typConnection).Single().PackageID)
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [IsReserved] FROM [WMS_Package] WHERE [ID] = @ID", New Hashtable From {{"@ID", lPackageID}}).Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DespatchDocketIsSavedAsAPdf()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddOrderNumbering(typConnection)
+        AddStockRow(typConnection)
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+        Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "docket" & Guid.NewGuid().ToString("N") & ".pdf")
+
+        clsCustomerOrderPickSlip.PrintDespatchDocket(typOrder.ID, typConnection, sPDFOutputPath:=sFile)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFile), 0, 4))
+        IO.File.Delete(sFile)
     End Sub
 
 End Class

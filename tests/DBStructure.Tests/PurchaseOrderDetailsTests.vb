@@ -112,6 +112,32 @@ Public Class PurchaseOrderDetailsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub RequestIsCompletedWhenItsLastOpenLineIsOrdered()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
+        Dim lApprovedID As Long = CLng(clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop", .RequestDate = Today, ._IsSundry = True, .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"},
+                                                        .StatusID = CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID))}
+        typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves", .QtyRequested = 12, .QtyApproved = 12, .LineStatusID = lApprovedID, .WarehouseID = 1},
+                                           New cls_PurchaseRequestLine With {.LineNumber = "2", .ProductDesc = "Goggles", .QtyRequested = 2, .QtyApproved = 2, .LineStatusID = lApprovedID, .WarehouseID = 1}}
+        Assert.NotEqual("", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        Dim lstLineIDs As List(Of Long) = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [PurchaseRequestLine] ORDER BY [LineNumber]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToList()
+
+        ' The goggles come from warehouse 2; the gloves are ordered first and the request stays open.
+        Assert.True(clsPurchaseRequestLine.ChangeWarehouse(lstLineIDs(1), 2, typConnection))
+        Assert.True(clsPurchaseRequestLine.CompleteLine(lstLineIDs(0), 70, False, typConnection))
+        Assert.Equal(ePurchaseRequestStatus.Approved, clsPurchaseRequestVar.GetStatusEnumValue(clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection).StatusID, typConnection))
+        Assert.True(clsPurchaseRequestLine.CompleteLine(lstLineIDs(1), 71, False, typConnection))
+
+        Assert.Equal(ePurchaseRequestLineStatus.Completed, clsPurchaseRequestLine.GetMaxLineStatus(typRequest.ID, typConnection))
+        Dim typLine As cls_PurchaseRequestLine = clsPurchaseRequestLine.GetPurchaseRequestLine(lstLineIDs(1), typConnection)
+        Assert.Equal(71L, typLine.PurchaseOrderID)
+        Assert.Equal(2L, typLine.WarehouseID)
+        Assert.Equal(CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID)), clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection).StatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>
     ''' The purchase order classes keep the inventory and purchasing preferences and the cost update methods in
     ''' Shared fields, loaded once from the first database a process uses; each test has a database of its own.

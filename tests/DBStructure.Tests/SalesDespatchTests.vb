@@ -1,4 +1,4 @@
-''' <summary>Sales orders picked from their bins and despatched, reversed, and gathered on bulk slips, on the stand-in database.</summary>
+''' <summary>Sales orders picked from their bins (the quantity shipped filled from bins that add up to it) and despatched, reversed, and gathered on bulk slips, on the stand-in database.</summary>
 Public Class SalesDespatchTests
 
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an order's address calls no geocoder.</summary>
@@ -134,6 +134,20 @@ Public Class SalesDespatchTests
         Assert.Equal(0D, CDec(rowLine("QtyShipped")))
         Assert.Equal(0D, CDec(rowLine("LineTotal")))
         Assert.Equal(0D, CDec(Scalar(typConnection, "SELECT [TotalAmount] FROM [SalesOrder] WHERE [ID] = " & typOrder.ID)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub QuantityShippedIsFilledFromPickBinsThatAddUpToIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstBins As List(Of clsSalesOrderAutoFillShippedQty.cls_PickBinDetail) = {3D, 5D, 2D}.Select(Function(d, i) New clsSalesOrderAutoFillShippedQty.cls_PickBinDetail With {.Index = i, .AvailableQty = d}).ToList()
+        Dim objAutoFill As New clsSalesOrderAutoFillShippedQty With {.GetFirstResultOnly = True}
+
+        Assert.Equal({0, 1}, objAutoFill.GetAutoFillDetail(8, lstBins, typConnection).Single().Select(Function(b) b.Index).ToArray())
+        Assert.Equal({1, 2}, objAutoFill.GetAutoFillDetail(7, lstBins, typConnection).Single().Select(Function(b) b.Index).ToArray())
+        ' More than the bins hold together, or no set of them adding up to it: nothing to fill.
+        Assert.Empty(objAutoFill.GetAutoFillDetail(11, lstBins, typConnection))
+        Assert.Empty(objAutoFill.GetAutoFillDetail(6, {New clsSalesOrderAutoFillShippedQty.cls_PickBinDetail With {.AvailableQty = 4}, New clsSalesOrderAutoFillShippedQty.cls_PickBinDetail With {.AvailableQty = 4}}.ToList(), typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -1,4 +1,4 @@
-''' <summary>Sales orders: their extra charges and packages, and orders edited in bulk (clsSalesOrderBulk: changed and deleted lines of a locked order and a new order), on the stand-in database.</summary>
+''' <summary>Sales orders: their extra charges and packages, the made products they order (collected to be made, their forecast batches confirmed), and orders edited in bulk (clsSalesOrderBulk: changed and deleted lines of a locked order and a new order), on the stand-in database.</summary>
 Public Class SalesOrderTests
 
     ''' <summary>
@@ -99,6 +99,35 @@ Public Class SalesOrderTests
 
         Assert.Equal(lPackageID, clsSalesOrderPackage.GetSalesOrderPackage(typOrder.ID, typConnection).Single().PackageID)
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [IsReserved] FROM [WMS_Package] WHERE [ID] = @ID", New Hashtable From {{"@ID", lPackageID}}).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ChangedLineOfAMadeProductIsCollectedAndItsForecastBatchConfirmed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lMadeID, lBoughtID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [MakeItem]) VALUES ('CAKE', 'Cake', 1)"))
+            lMadeID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [MakeItem]) VALUES ('FLOUR', 'Flour', 0)"))
+            lBoughtID = .Identity
+            Dim colParameters As New Hashtable From {{"@ProductID", lMadeID}, {"@StatusID", clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ManageParameters.ReturnTypes.NumField1)}}
+            Assert.True(.ExecSQL("INSERT INTO [FML_MasterBatch] ([BatchNumber], [SalesOrderLineID], [ProductID], [StatusID], [Quantity]) VALUES ('MB0001', 41, @ProductID, @StatusID, 20)", colParameters))
+        End With
+        Dim lBatchID As Long = typConnection.dbcConnector.Identity
+        Dim typOrder As New cls_SalesOrder With {.ID = 9}
+        typOrder.SalesOrderLines = {New cls_SalesOrderLine With {.ID = 41, .ProductID = lMadeID, .QtyOrdered = 20, ._OrigQtyOrdered = 12, .DespatchDate = Today},
+                                    New cls_SalesOrderLine With {.ID = 42, .ProductID = lBoughtID, .QtyOrdered = 5, .DespatchDate = Today}}
+        Dim hstMakeProducts As New Hashtable
+
+        ' Only the changed line of the made product is to be made.
+        Assert.True(clsSalesOrderMakeProduct.OrderedAMakeProduct(typOrder, hstMakeProducts, 0, typConnection))
+        Assert.Equal(New String() {"9|41"}, hstMakeProducts.Keys.Cast(Of String).ToArray())
+        Assert.Equal("CAKE", CType(hstMakeProducts("9|41"), clsSalesOrderMakeProduct.cls_MakeOrderLine).ProductCode)
+        ' The order is confirmed: the forecast master batch of its made line is scheduled.
+        Assert.True(clsSalesOrderMakeProduct.ChangeStatusOfAssocMasterBatches(typOrder, True, typConnection))
+
+        Assert.Equal(CLng(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Scheduled, ManageParameters.ReturnTypes.NumField1)), clsMasterBatch.GetFML_MasterBatch(lBatchID, typConnection, False).StatusID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
