@@ -319,8 +319,7 @@ Public Class clsPurchaseCreditExtraCharges
     End Sub
 
     ''' <summary>
-    ''' Loads all charge lines of one credit note. An empty result is passed to the error handler,
-    ''' even for a credit note that simply has no charges.
+    ''' Loads all charge lines of one credit note. A failed read is passed to the error handler.
     ''' </summary>
     Public Shared Function GetPurchaseCreditExtraCharges(ByVal lPurchaseCreditID As Long, ByVal typConnection As clsConnectionVars) As DataSet
         Dim dsLines As DataSet = Nothing
@@ -333,7 +332,7 @@ Public Class clsPurchaseCreditExtraCharges
 
             dsLines = typConnection.dbcConnector.GetDataSet(strSQLQuery)
 
-            If typConnection.dbcConnector.DatasetIsEmpty(dsLines) = DBConnector.TrueFalseErrorType.True Then
+            If typConnection.dbcConnector.DatasetIsEmpty(dsLines) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
             Else
@@ -350,8 +349,7 @@ Public Class clsPurchaseCreditExtraCharges
 
     ''' <summary>
     ''' Builds its query from the grid definition named grdPurchaseCreditExtraCharge, filling the
-    ''' %PurchaseCreditID% and %LangID% placeholders. Returns Nothing when the result is empty or
-    ''' the query fails.
+    ''' %PurchaseCreditID% and %LangID% placeholders. Returns Nothing when the query fails.
     ''' </summary>
     Public Shared Function GetPurchaseCreditExtraChargesDV(ByVal lPurchaseCreditID As Long, ByVal typConnection As clsConnectionVars) As DataView
         Dim dtvPurchaseCreditExtraCharges As DataView = Nothing
@@ -365,7 +363,7 @@ Public Class clsPurchaseCreditExtraCharges
             Dim eResult As DBConnector.TrueFalseErrorType
             eResult = typConnection.dbcConnector.DatasetIsEmpty(dsExtraCharges)
 
-            If eResult = DBConnector.TrueFalseErrorType.True Then
+            If eResult = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Else
                 gcmlFunction.SetDefault(dsExtraCharges, "")

@@ -1,4 +1,4 @@
-''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, requests gathered into orders, and the product cost a receipt averages, on the stand-in database.</summary>
+''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, requests gathered into orders, the product cost a receipt averages, and a purchase credit's invoice printed to a PDF, on the stand-in database.</summary>
 Public Class PurchaseOrderDetailsTests
 
     ''' <summary>Runs SQL with parameters and returns the new row's ID.</summary>
@@ -113,7 +113,7 @@ Public Class PurchaseOrderDetailsTests
     End Sub
 
     <Fact>
-    Public Sub RequestIsCompletedWhenItsLastOpenLineIsOrdered()
+    Public Sub RequestIsCompletedWhenItsLastOpenLineIsOrderedAndReadBackWithItsLines()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
         Dim lApprovedID As Long = CLng(clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID))
@@ -131,10 +131,39 @@ Public Class PurchaseOrderDetailsTests
         Assert.True(clsPurchaseRequestLine.CompleteLine(lstLineIDs(1), 71, False, typConnection))
 
         Assert.Equal(ePurchaseRequestLineStatus.Completed, clsPurchaseRequestLine.GetMaxLineStatus(typRequest.ID, typConnection))
-        Dim typLine As cls_PurchaseRequestLine = clsPurchaseRequestLine.GetPurchaseRequestLine(lstLineIDs(1), typConnection)
-        Assert.Equal(71L, typLine.PurchaseOrderID)
-        Assert.Equal(2L, typLine.WarehouseID)
-        Assert.Equal(CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID)), clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection).StatusID)
+        Dim typRead As cls_PurchaseRequest = clsPurchaseRequest.GetPurchaseRequestDetails(typRequest.ID, typConnection)
+        Assert.Equal(CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID)), typRead.StatusID)
+        Assert.Equal({"Gloves", "Goggles"}, typRead.PurchaseRequestLines.Select(Function(l) l.ProductDesc).ToArray())
+        Assert.Equal(71L, typRead.PurchaseRequestLines(1).PurchaseOrderID)
+        Assert.Equal(2L, typRead.PurchaseRequestLines(1).WarehouseID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseCreditInvoicePrintsToPdf()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
+        Dim lCreditID As Long = Insert(typConnection, "INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [Reference], [CreditDate]) VALUES ('PC0001', 7, 1, 'Damaged', @Date)", New Hashtable From {{"@Date", New Date(2026, 9, 1)}})
+        Assert.True(clsPurchaseCreditLine.InsertPurchaseCreditLine(New cls_PurchaseCreditLine With {.LineNumber = "1", .PurchaseCreditID = lCreditID, .ProductID = lProductID, .ProductUOMID = lUOMID, .QtyCredited = 2, .SOHQtyCredited = 24, .UnitCost = 2.5, .LineExtendedCost = 5, .LineTotal = 5}, typConnection))
+        Dim colSections As New Dictionary(Of String, String) From {
+            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Credit %CreditNo%</LABEL></HEADER>"},
+            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product%</LABEL>"},
+            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
+            {"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}}
+        For Each kvp In colSections
+            Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES ('PURCHASE_CREDIT_INVOICE_PRINT_FORMAT', @Code, @Code, @Section, 10, 297, 1, GETDATE())",
+                   New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}})
+        Next
+        Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(sFolder)
+        ' The credit's invoice (the credit in its NumField1) with its one line.
+        Dim lInvoiceID As Long = Insert(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([CustID], [NumField1], [DateField1]) VALUES (7, @CreditID, @Date)", New Hashtable From {{"@CreditID", lCreditID}, {"@Date", Today}})
+        Insert(typConnection, "INSERT INTO [FMS_InvoiceLines] ([InvoiceHeaderID], [NumField4]) VALUES (@InvoiceID, 2)", New Hashtable From {{"@InvoiceID", lInvoiceID}})
+
+        Assert.True(clsDebtorInvoicePrinting.PurchaseCreditInvoice.PrintInvoicePDF(lInvoiceID, sFolder, "PC0001.pdf", typConnection))
+
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "PC0001.pdf"), 0, 4))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -1,4 +1,4 @@
-''' <summary>Sales orders picked from their bins (the quantity shipped filled from bins that add up to it) and despatched, reversed, and gathered on bulk slips, on the stand-in database.</summary>
+''' <summary>Sales orders picked from their bins (the quantity shipped filled from bins that add up to it) and despatched, invoiced (printed to a PDF), reversed, and gathered on bulk slips, on the stand-in database.</summary>
 Public Class SalesDespatchTests
 
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an order's address calls no geocoder.</summary>
@@ -134,6 +134,34 @@ Public Class SalesDespatchTests
         Assert.Equal(0D, CDec(rowLine("QtyShipped")))
         Assert.Equal(0D, CDec(rowLine("LineTotal")))
         Assert.Equal(0D, CDec(Scalar(typConnection, "SELECT [TotalAmount] FROM [SalesOrder] WHERE [ID] = " & typOrder.ID)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceOfAnOrderPrintsToPdf()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        Dim typOrder As cls_SalesOrder = SaveOrder(typConnection, lProductID, lCartonID, 5)
+        Dim colSections As New Dictionary(Of String, String) From {
+            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %OrderNo%</LABEL></HEADER>"},
+            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product% %QtyShipped%</LABEL>"},
+            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
+            {"DocumentFooter", "<FOOTER HEIGHT=""10""><LABEL X=""10"" Y=""2"" WIDTH=""150"" HEIGHT=""6"">%TotalAmount%</LABEL></FOOTER></REPORT>"}}
+        For Each kvp In colSections
+            Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES ('SALES_ORD_PRINT_FORMAT', @Code, @Code, @Section, 10, 297, 1, GETDATE())",
+                   New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}})
+        Next
+        Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(sFolder)
+        ' The sales invoice of the order (its NumField1) to customer 12, one line of 5 cartons, handed over as a caller that holds it does.
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.NumField1 = typOrder.ID, .CustID = 12, .DateField1 = Today,
+            .InvoiceLines = {New cls_FMS_InvoiceLines With {.NumField4 = 5, .NumField9 = 12.5, .InvoiceSublines = {}}}}
+
+        Assert.NotNull(New clsSalesOrderPrint().PrintInvoicePDF(0, sFolder, "INV1.pdf", typConnection, typInvoice))
+
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "INV1.pdf"), 0, 4))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
