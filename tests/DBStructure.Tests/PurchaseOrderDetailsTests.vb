@@ -1,4 +1,4 @@
-''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, requests gathered into orders, the product cost a receipt averages, and a purchase credit's invoice printed to a PDF, on the stand-in database.</summary>
+''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, requests gathered into orders, completed, reversed and read back with their lines, the product cost a receipt averages, and a purchase credit's invoice printed to a PDF, on the stand-in database.</summary>
 Public Class PurchaseOrderDetailsTests
 
     ''' <summary>Runs SQL with parameters and returns the new row's ID.</summary>
@@ -112,16 +112,42 @@ Public Class PurchaseOrderDetailsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    <Fact>
-    Public Sub RequestIsCompletedWhenItsLastOpenLineIsOrderedAndReadBackWithItsLines()
-        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
+    ''' <summary>An approved sundry request for warehouse 1 with two approved lines (gloves, goggles), saved (numbered PR); returns the request.</summary>
+    Private Shared Function SaveApprovedRequest(ByVal typConnection As clsConnectionVars) As cls_PurchaseRequest
         Dim lApprovedID As Long = CLng(clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID))
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop", .RequestDate = Today, ._IsSundry = True, .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"},
                                                         .StatusID = CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID))}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves", .QtyRequested = 12, .QtyApproved = 12, .LineStatusID = lApprovedID, .WarehouseID = 1},
                                            New cls_PurchaseRequestLine With {.LineNumber = "2", .ProductDesc = "Goggles", .QtyRequested = 2, .QtyApproved = 2, .LineStatusID = lApprovedID, .WarehouseID = 1}}
         Assert.NotEqual("", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        Return typRequest
+    End Function
+
+    <Fact>
+    Public Sub ApprovedRequestIsReversedToEnteredUntilALineIsOrdered()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
+        Dim typRequest As cls_PurchaseRequest = SaveApprovedRequest(typConnection)
+        Dim sEnteredLine As String = clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
+
+        Assert.True(clsPurchaseRequest.ReversePurchaseRequest(typRequest.ID, typConnection))
+
+        Dim typRead As cls_PurchaseRequest = clsPurchaseRequest.GetPurchaseRequestDetails(typRequest.ID, typConnection)
+        Assert.Equal(ePurchaseRequestStatus.Entered, clsPurchaseRequestVar.GetStatusEnumValue(typRead.StatusID, typConnection))
+        Assert.All(typRead.PurchaseRequestLines, Sub(l) Assert.Equal(CLng(sEnteredLine), l.LineStatusID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' Approved again, with one line ordered: it is no longer reversed.
+        Dim typOrdered As cls_PurchaseRequest = SaveApprovedRequest(typConnection)
+        Assert.True(clsPurchaseRequestLine.CompleteLine(clsPurchaseRequest.GetPurchaseRequestDetails(typOrdered.ID, typConnection).PurchaseRequestLines(0).ID, 70, False, typConnection))
+        Assert.False(clsPurchaseRequest.ReversePurchaseRequest(typOrdered.ID, typConnection))
+        Assert.Equal(ePurchaseRequestStatus.Approved, clsPurchaseRequestVar.GetStatusEnumValue(clsPurchaseRequest.GetPurchaseRequest(typOrdered.ID, typConnection).StatusID, typConnection))
+    End Sub
+
+    <Fact>
+    Public Sub RequestIsCompletedWhenItsLastOpenLineIsOrderedAndReadBackWithItsLines()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
+        Dim typRequest As cls_PurchaseRequest = SaveApprovedRequest(typConnection)
         Dim lstLineIDs As List(Of Long) = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [PurchaseRequestLine] ORDER BY [LineNumber]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToList()
 
         ' The goggles come from warehouse 2; the gloves are ordered first and the request stays open.
