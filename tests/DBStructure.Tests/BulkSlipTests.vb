@@ -1,4 +1,4 @@
-''' <summary>Bulk pick slips of sales and customer orders, and the orders short of stock for one, on the stand-in database.</summary>
+''' <summary>Bulk pick slips of sales and customer orders, the orders short of stock for one, and the orders another user is putting on one, on the stand-in database.</summary>
 Public Class BulkSlipTests
 
     ''' <summary>Runs SQL with parameters and returns the new row's ID.</summary>
@@ -82,6 +82,31 @@ Public Class BulkSlipTests
         ' A cancelled slip is not cancelled again.
         Assert.False(clsCustomerOrderBulkSlip.CancelCustomerOrderBulkPickSlip(typSlip.ID, typConnection))
         Assert.Contains("clsCustomerOrderBulkSlip_2", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OrdersLockedForABulkSlipByAnotherUserAreNamedAndHoldTheSlipBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'BULK_PICK', 'Bulk pick slip', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.Bulk_Pick_Slip_Creation)}})
+        Dim lAnnaID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')", New Hashtable)
+        Dim lBenID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ben', 'Ben')", New Hashtable)
+        Dim lstOrderIDs As New List(Of Long)
+        For Each sOrderNo In {"CO000001", "CO000002"}
+            lstOrderIDs.Add(Insert(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo]) VALUES (@OrderNo, '00')", New Hashtable From {{"@OrderNo", sOrderNo}}))
+        Next
+        ' Anna is putting the second order on a slip.
+        typConnection.chlHandler.UserID = CInt(lAnnaID)
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.Bulk_Pick_Slip_Creation, lstOrderIDs(1), typConnection))
+        typConnection.chlHandler.UserID = CInt(lBenID)
+        Dim sLockedOrders As String = ""
+
+        Assert.True(clsCustomerOrderBulkSlip.CheckBulkSlipOrders(New List(Of Long) From {lstOrderIDs(0)}, typConnection, True, sLockedOrders))
+        Assert.False(clsCustomerOrderBulkSlip.CheckBulkSlipOrders(lstOrderIDs, typConnection, True, sLockedOrders))
+
+        Assert.Contains("CO000002", sLockedOrders)
+        Assert.Contains("Anna", sLockedOrders)
+        Assert.DoesNotContain("CO000001", sLockedOrders)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
