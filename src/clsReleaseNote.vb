@@ -13,7 +13,7 @@ Public Class clsReleaseNote
 
 		Try
 			Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
-				Case DBConnector.TrueFalseErrorType.True
+				Case DBConnector.TrueFalseErrorType.False
 					With dtsDataset.Tables(0).Rows(iRow)
 						' ID, TFSChangeSetID and Bug are assigned directly, so a DBNull in them
 						' throws and leaves a partly filled object. The text fields go through
@@ -35,7 +35,7 @@ Public Class clsReleaseNote
 						typReleaseNote.LPTaskURL = .Item("LPTaskURL").ToString
 						typReleaseNote.ICSSupportNo = .Item("ICSSupportNo").ToString
 					End With
-				Case DBConnector.TrueFalseErrorType.False
+				Case DBConnector.TrueFalseErrorType.True
 					' Manage no rows returned
 				Case DBConnector.TrueFalseErrorType.Error
 					' Manage Error
