@@ -6794,6 +6794,7 @@ CREATE TABLE [TriggerQueue_ManifestLine] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [TriggerQueueID] INT NOT NULL DEFAULT 0,
     [ManifestLineID] INT NOT NULL DEFAULT 0,
+    [TriggerActionEnum] INT NOT NULL DEFAULT 0,
     [CompletedFlag] INT NOT NULL DEFAULT 0,
     [CompletedDateTime] DATETIME NULL,
     [ConsolidationGUID] NVARCHAR(255) NULL
@@ -14112,6 +14113,28 @@ INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWid
     ('frmClientPreferencesListing', 'Code', 'Code', 1, 120, 1),
     ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
     ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
+GO
+-- Changes to watched records waiting for their actions (clsTriggerQueue): the record's reference type and ID, the
+-- field with its old and new value; each action done is kept in the per-type table (TriggerQueue_ManifestLine, ...).
+CREATE TABLE [TriggerQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [FieldName] NVARCHAR(255) NULL,
+    [OldValue] NVARCHAR(MAX) NULL,
+    [NewValue] NVARCHAR(MAX) NULL,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [NumField3] INT NOT NULL DEFAULT 0,
+    [LogDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A warehouse's aisles (clsBinLocationByAisle, which appends " WHERE Aisle = n [AND WarehouseID = w]" or
+-- " WHERE WarehouseID = w"): each aisle of the bin locations once, with its letter (aisle 1 is A).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('frmBinLocationsbyAisleListbox',
+    'SELECT * FROM (SELECT DISTINCT B.[WarehouseID], B.[Aisle], CHAR(64 + B.[Aisle]) AS [AlphaAisleCode] FROM [WMS_BinLocation] B WHERE B.[Aisle] BETWEEN 1 AND 26) AS [Aisles]',
+    'Aisles')
 GO
 -- Where an import template's column goes straight into a pricing table (clsImport: a template field's NumField9,
 -- and NumField8 for quantity break pricing codes, name one of these by ID; CreateTemplateFromPricingCode finds

@@ -128,8 +128,6 @@ Public Class clsSyncLog
             ' characters 1 to 500.
             sSQL += ", " & typConnection.dbcConnector.Str2SQL(Left(message, 500))
             sSQL += " ) "
-
-            Call typConnection.dbcConnector.ExecSQL(sSQL)
         Catch Ex As Exception
             ' On an exception the returned text is an EXEC of LogCriticalError with this method's
             ' name.

@@ -1,0 +1,198 @@
+''' <summary>
+''' The rest of the services' jobs on the stand-in database: a warehouse's aisles, documents kept against
+''' CRM notes and other records, the trigger queue, support incident details and activity, and the sync logs.
+''' </summary>
+Public Class ServicesRestTests
+
+    Private Shared Sub AddBin(lWarehouseID As Long, sCode As String, iAisle As Integer, typConnection As clsConnectionVars)
+        Dim colParameters As New Hashtable From {{"@WarehouseID", lWarehouseID}, {"@Code", sCode}, {"@Aisle", iAisle}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Aisle]) VALUES (@WarehouseID, @Code, @Aisle)", colParameters))
+    End Sub
+
+    <Fact>
+    Public Sub AislesOfAWarehouseAreFoundByNumberAndByLetter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddBin(1, "A-01-01", 1, typConnection)
+        AddBin(1, "A-01-02", 1, typConnection)
+        AddBin(1, "C-01-01", 3, typConnection)
+        AddBin(2, "B-01-01", 2, typConnection)
+
+        Assert.Equal("C", clsBinLocationByAisle.GetAisleByAisleCode(3, 1, typConnection))
+        Assert.Equal("", clsBinLocationByAisle.GetAisleByAisleCode(2, 1, typConnection))
+        Assert.Equal("B", clsBinLocationByAisle.GetAisleByAisleCode(2, 0, typConnection))
+
+        ' The aisle box of warehouse 1 takes the typed letter and shows the aisle's number.
+        Dim lID As Long = 0, sCode As String = "C", sDescription As String = ""
+        Assert.True(New clsBinLocationByAisle().GetDetails(lID, sCode, sDescription, "1", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal("3", sCode)
+        Assert.Equal("C", sDescription)
+        sCode = "B"
+        Assert.False(New clsBinLocationByAisle().GetDetails(lID, sCode, sDescription, "1", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CrmNoteDocumentsAreSavedAndListedWithTheirAuthor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        Dim lUserID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [User] WHERE [Username] = 'ANNA'").Rows(0)(0))
+        Dim typDocument As New cls_DocumentMaster With {.CRMNoteID = 12, .CreateByID = lUserID, .DocumentPath = "\\server\crm", .DocumentName = "quote.pdf"}
+
+        Assert.True(clsDocumentMaster.InsertDocumentMaster(typDocument, typConnection))
+        typDocument.DocumentName = "quote-v2.pdf"
+        Assert.True(clsDocumentMaster.UpdateDocumentMaster(typDocument, typConnection))
+        Assert.Equal("quote-v2.pdf", clsDocumentMaster.GetDocumentMaster(typDocument.ID, typConnection).DocumentName)
+
+        Dim drDocument As DataRow = clsDocumentMaster.GetDocumentMaster_CRMID(12, typConnection).Tables(0).Rows(0)
+        Assert.Equal("ANNA", drDocument("Username").ToString)
+        Assert.Equal("quote-v2.pdf", drDocument("DocumentName").ToString)
+        Assert.Equal(0, clsDocumentMaster.GetDocumentMaster_CRMID(13, typConnection).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DocumentFileIsSavedFoundByNameAndDeactivated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFile As New cls_DocumentFile With {.ReferenceID = 40, .LocalName = "O'Brien contract.pdf", .NameOnServer = "40_1.pdf", .DocumentFileType = "pdf",
+                                                  .Description = "Contract", .SavedDate = #2026-05-04#, .Version = 1, .Active = DBConnector.YesNoType.Yes}
+
+        Assert.True(clsDocumentFile.InsertDocumentFile(typFile, typConnection))
+        Dim lFileID As Long = clsDocumentFile.GetDocumentFileID("O'Brien contract.pdf", typConnection)
+        Assert.NotEqual(0L, lFileID)
+        Dim typRead As cls_DocumentFile = clsDocumentFile.DocumentFile(lFileID, typConnection)
+        Assert.Equal("40_1.pdf", typRead.NameOnServer)
+        Assert.Equal(#2026-05-04#, typRead.SavedDate)
+
+        typRead.Version = 2
+        Assert.True(clsDocumentFile.SaveDocumentFile(typRead, typConnection))
+        Assert.True(clsDocumentFile.ChangeActiveStatusofDocumentFile(lFileID, DBConnector.YesNoType.No, typConnection))
+        typRead = clsDocumentFile.DocumentFile(lFileID, typConnection)
+        Assert.Equal(2, typRead.Version)
+        Assert.Equal(DBConnector.YesNoType.No, typRead.Active)
+        Assert.Equal(0L, clsDocumentFile.GetDocumentFileID("other.pdf", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StoredDocumentsOfARecordAreCountedByTheirCategorysType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCreditorRefID As Long = TestDatabase.AddParam(typConnection, "DOC_STORAGE_REF_TYPE", "CREDITOR", e_DocumentStorage_RefType.Creditor)
+        Dim lDebtorRefID As Long = TestDatabase.AddParam(typConnection, "DOC_STORAGE_REF_TYPE", "DEBTOR", e_DocumentStorage_RefType.Debtor)
+        Dim lInvoiceTypeID As Long = TestDatabase.AddParam(typConnection, "DOC_STORAGE_DOC_TYPE", "INVOICE", e_DocumentStorage_DocType.ThirdPartyInvoice)
+        Dim lInvoiceCategoryID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_STORAGE_CATEGORY", "INVOICES", 0)
+        Dim lOtherCategoryID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_STORAGE_CATEGORY", "OTHER", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @TypeID WHERE [ID] = @ID", New Hashtable From {{"@TypeID", lInvoiceTypeID}, {"@ID", lInvoiceCategoryID}}))
+        For Each oDocument In {({lCreditorRefID, lInvoiceCategoryID, 1L}), ({lCreditorRefID, lOtherCategoryID, 1L}), ({lCreditorRefID, lInvoiceCategoryID, 0L}), ({lDebtorRefID, lInvoiceCategoryID, 1L})}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [DocumentStorage] ([ReferenceTypeID], [ReferenceID], [CategoryID], [Filename], [Active]) VALUES (@RefTypeID, 9, @CategoryID, 'scan.pdf', @Active)",
+                                                           New Hashtable From {{"@RefTypeID", oDocument(0)}, {"@CategoryID", oDocument(1)}, {"@Active", oDocument(2)}}))
+        Next
+
+        Assert.Equal(2, clsDocumentStorage.CountDocumentStorageDocs(typConnection, 9, e_DocumentStorage_RefType.Creditor))
+        Assert.Equal(1, clsDocumentStorage.CountDocumentStorageDocs(typConnection, 9, e_DocumentStorage_RefType.Creditor, e_DocumentStorage_DocType.ThirdPartyInvoice))
+        Assert.Equal(1, clsDocumentStorage.GetDocumentStorageDTS(typConnection, 9, e_DocumentStorage_RefType.Debtor).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub QueuedChangeIsHandedToItsActionOnce()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typChange As New cls_TriggerQueue With {.ReferenceTypeEnum = e_TriggerReferenceType.ManifestLine, .ReferenceID = 31, .FieldName = "TrackingStatusID",
+                                                    .OldValue = "2", .NewValue = "5", .LogDateTime = #2026-05-04 10:30:00#, .UserID = 3}
+        Assert.True(clsTriggerQueue.InsertTriggerQueue(typChange, typConnection))
+
+        Dim dtsToDo As DataSet = clsTriggerQueue.Get_TriggerQueue_ActionToProcess(typConnection, e_TriggerReferenceType.ManifestLine, e_TriggerAction.AuditLog_ManifestLine, "TrackingStatusID")
+        Assert.Equal(1, dtsToDo.Tables(0).Rows.Count)
+        Dim typQueued As cls_TriggerQueue = clsTriggerQueue.Populate_TriggerQueue(dtsToDo, typConnection)
+        Assert.Equal("5", typQueued.NewValue)
+        Assert.Equal(31L, typQueued.ReferenceID)
+
+        Assert.True(clsTriggerQueue.TriggerQueue_ActionProcessed(typConnection, typQueued, e_TriggerAction.AuditLog_ManifestLine))
+        Assert.True(clsTriggerQueue.TriggerQueue_ActionProcessed(typConnection, typQueued, e_TriggerAction.AuditLog_ManifestLine))
+        Assert.Equal(0, clsTriggerQueue.Get_TriggerQueue_ActionToProcess(typConnection, e_TriggerReferenceType.ManifestLine, e_TriggerAction.AuditLog_ManifestLine).Tables(0).Rows.Count)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [TriggerQueue_ManifestLine] WHERE [ManifestLineID] = 31").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DepartmentIsFoundWithEveryDepartmentUnderIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsDepartment.InsertWMS_Department(New cls_WMS_Department With {.Code = "STORE", .Description = "Store", .Active = DBConnector.YesNoType.Yes}, typConnection))
+        Dim lStoreID As Long = clsDepartment.GetWMS_Department(" WHERE [Code] = 'STORE'", typConnection).ID
+        Assert.True(clsDepartment.InsertWMS_Department(New cls_WMS_Department With {.Code = "FOOD", .Description = "Food", .ParentDepartmentID = lStoreID, .Active = DBConnector.YesNoType.Yes}, typConnection))
+        Dim lFoodID As Long = clsDepartment.GetWMS_Department(" WHERE [Code] = 'FOOD'", typConnection).ID
+        Assert.True(clsDepartment.InsertWMS_Department(New cls_WMS_Department With {.Code = "DAIRY", .Description = "Dairy", .ParentDepartmentID = lFoodID, .CanContainProductFlag = 1, .Active = DBConnector.YesNoType.No}, typConnection))
+        Assert.True(clsDepartment.InsertWMS_Department(New cls_WMS_Department With {.Code = "GARDEN", .Description = "Garden", .Active = DBConnector.YesNoType.Yes}, typConnection))
+
+        Assert.Equal({"STORE", "FOOD", "DAIRY"}, clsDepartment.FindAllChildDepartments(lStoreID, typConnection).Select(Function(d) d.Code).ToArray)
+        Assert.Equal(2, clsDepartment.FindAllChildDepartmentIDs(lFoodID, typConnection).Count)
+        Assert.Equal(3, clsDepartment.GetAllDepartments(True, typConnection).Count)
+        Assert.True(clsDepartment.IsExist_WMS_Department("FOOD", typConnection))
+        Assert.False(clsDepartment.IsExist_WMS_Department("FOOD", typConnection, lFoodID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SupportTimeSpentIsLoggedFromStartToEnd()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsSupport_Notes.InsertActivityHistory(21, typConnection))
+        Dim drEntry As DataRow = clsSupport_Notes.GetActivityHistory(21, typConnection).Tables(0).Rows(0)
+        Dim dtStart As Date = CDate(drEntry("StartDate"))
+
+        Assert.True(clsSupport_Notes.UpdateActivityHistory(21, CLng(drEntry("ID")), dtStart.AddMinutes(45).ToString, typConnection))
+        drEntry = clsSupport_Notes.GetActivityHistory(21, typConnection, CLng(drEntry("ID"))).Tables(0).Rows(0)
+        Assert.Equal(45, CInt(drEntry("TimeSpent")))
+        Assert.Equal(0, clsSupport_Notes.GetActivityHistory(22, typConnection).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SyncIsLoggedOnceWithItsResult()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typConfig As New cls_SyncConfig With {.ID = 6, .SyncStatus = SyncStatus.Completed, .RecordsUpdated = 14}
+
+        Assert.True(clsSyncLog.InsertSyncLog(typConnection, typConfig, "Debtors synced"))
+        Dim lstLogs As List(Of cls_SyncLog) = clsSyncLog.GetSyncLogList(" WHERE [SyncConfigID] = 6", typConnection)
+        Assert.Single(lstLogs)
+        Assert.Equal(CLng(SyncStatus.Completed), lstLogs(0).Result)
+        Assert.Equal(14L, lstLogs(0).RecordsUpdated)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SyncJobRunIsLoggedWithTheRecordsItSent()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsSYN_JobLog.InsertSYN_JobLog(New cls_SYN_JobLog With {.JobID = 2, .ScheduleID = 3, .DatabaseID = 4, .StartDateTime = #2026-05-04 09:00:00#}, typConnection))
+        Dim typRun As cls_SYN_JobLog = clsSYN_JobLog.GetSYN_JobLog(" WHERE [JobID] = 2", typConnection)
+        Assert.True(clsSYN_Records.InsertSYN_Records(New cls_SYN_Records With {.JogLogID = typRun.ID, .ReferenceTypeID = 1, .ReferenceID = 77, .SyncDateTime = #2026-05-04 09:01:00#}, typConnection))
+        typRun.EndDateTime = #2026-05-04 09:02:00#
+        typRun.RecordCount = 1
+        typRun.Successful = DBConnector.YesNoType.Yes
+        Assert.True(clsSYN_JobLog.UpdateSYN_JobLog(typRun, typConnection))
+
+        typRun = clsSYN_JobLog.GetSYN_JobLog(typRun.ID, typConnection)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRun.Successful)
+        Assert.Equal(#2026-05-04 09:02:00#, typRun.EndDateTime)
+        Assert.Equal(77L, clsSYN_Records.GetSYN_Records(" WHERE [JogLogID] = " & typRun.ID, typConnection).ReferenceID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SyncFixScriptIsSavedOnceUnderItsName()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typScript As New cls_SyncFixScripts With {.Name = "Reset GUIDs", .SQLStatement = "UPDATE [Debtor] SET [GUID] = NULL", .EnteredByID = 2, .Notes = "After a restore"}
+
+        Assert.False(clsSyncFixScripts.IsExist_SyncFixScripts("Reset GUIDs", typConnection))
+        Assert.True(clsSyncFixScripts.SaveSyncFixScripts(typScript, typConnection))
+        Dim typRead As cls_SyncFixScripts = clsSyncFixScripts.GetSyncFixScripts(" WHERE [Name] = 'Reset GUIDs'", typConnection)
+        Assert.True(clsSyncFixScripts.IsExist_SyncFixScripts("Reset GUIDs", typConnection))
+        Assert.False(clsSyncFixScripts.IsExist_SyncFixScripts("Reset GUIDs", typConnection, typRead.ID))
+        typRead.Notes = "After a site restore"
+        Assert.True(clsSyncFixScripts.SaveSyncFixScripts(typRead, typConnection))
+        Dim lstScripts As List(Of cls_SyncFixScripts) = clsSyncFixScripts.GetSyncFixScriptsList("", typConnection)
+        Assert.Single(lstScripts)
+        Assert.Equal("After a site restore", lstScripts(0).Notes)
+        Assert.Equal("UPDATE [Debtor] SET [GUID] = NULL", lstScripts(0).SQLStatement)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
