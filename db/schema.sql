@@ -14130,6 +14130,103 @@ CREATE TABLE [TriggerQueue] (
     [UserID] INT NOT NULL DEFAULT 0
 )
 GO
+-- Package labels printed on a production line and imported against their batch card (clsPackageDetailImport:
+-- DocumentType 1 a batch card, ImportStatus 1 imported and waiting, 0 undone).
+CREATE TABLE [WMS_PackageDetailImport] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FinishedGoodID] INT NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [SSCC] NVARCHAR(50) NULL,
+    [ProductCode] NVARCHAR(50) NULL,
+    [ManufacturingDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [SerialBatch] NVARCHAR(50) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [DateTimePrinted] DATETIME NULL,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [ImportStatus] INT NOT NULL DEFAULT 0
+)
+GO
+-- The batch card preferences that the package label import reads (clsDefaultValueVar "BATCH_CARD"): the work
+-- centre whose batch cards take their labels from the import (AUTO_IMPORT_WORKCENTRE, its DefaultID the work centre).
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'BATCH_CARD', 'Batch cards')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'AUTO_IMPORT_WORKCENTRE', 'The work centre whose package labels are imported')
+GO
+-- Service charges raised against a principal's customer (clsServiceCharge, numbered by SERVICE_CHARGE or
+-- IMS_SERVICE_CHARGE) and their lines (clsServiceChargeLine).
+CREATE TABLE [WMS_ServiceCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeNo] NVARCHAR(20) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(50) NULL,
+    [ChargeTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Generated] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ServiceChargeLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A principal's charging units by warehouse and product group (clsPrincipalDefault; 0 stands for any), and the
+-- consignment defaults of a sender, receiver and customer (clsSenderReceiverDefault; 0 stands for any).
+CREATE TABLE [WMS_PrincipalDefault] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [CustOrderChargingUOM] INT NOT NULL DEFAULT 0,
+    [StockOrderChargingUOM] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [SenderReceiverDefault] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [ApplyConMinimumFlag] INT NOT NULL DEFAULT 0,
+    [DoNotApplyConMinimumFlag] INT NOT NULL DEFAULT 0,
+    [ApplyHandUnloadFlag] INT NOT NULL DEFAULT 0,
+    [DoNotApplyHandUnloadFlag] INT NOT NULL DEFAULT 0,
+    [MandatoryWeightFlag] INT NOT NULL DEFAULT 0,
+    [MandatoryCubicFlag] INT NOT NULL DEFAULT 0,
+    [ConsolidateInwardConsignments] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
 -- A warehouse's aisles (clsBinLocationByAisle, which appends " WHERE Aisle = n [AND WarehouseID = w]" or
 -- " WHERE WarehouseID = w"): each aisle of the bin locations once, with its letter (aisle 1 is A).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('frmBinLocationsbyAisleListbox',

@@ -195,4 +195,132 @@ Public Class ServicesRestTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DefaultOpeningHoursAreTakenOverByAReceiver()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lMondayID As Long = TestDatabase.AddParam(typConnection, "DAYOFWEEK", "MON", 2)
+        ' The default hours of receivers (SenderReceiverID 0): a closing time before the opening one is read as afternoon.
+        Assert.True(clsOpenTimes.InsertOpenTimes(New cls_OpenTimes With {.Type = ReferenceType.SENDERRECEIVER, .StartDayID = lMondayID,
+                                                                         .StartTime = #8:00:00 AM#, .EndTime = #5:00:00 AM#, .Description = "Weekday"}, typConnection))
+
+        Dim dtsDefaults As DataSet = clsOpenTimes.GetOpenTimesDataSet(typConnection, ReferenceType.SENDERRECEIVER, 15, True)
+        Assert.True(clsOpenTimes.UpdateOpenTimesDataset(dtsDefaults, ReferenceType.SENDERRECEIVER, 15, typConnection))
+
+        Dim typHours As cls_OpenTimes = clsOpenTimes.Populate_OpenTimes(clsOpenTimes.GetOpenTimesDataSet(typConnection, ReferenceType.SENDERRECEIVER, 15), typConnection)
+        Assert.Equal(15L, typHours.SenderReceiverID)
+        Assert.Equal(2, typHours.StartDayEnum)
+        Assert.Equal(lMondayID, typHours.EndDayID)
+        Assert.Equal("MON", typHours._StartDayCode)
+        Assert.Equal("08:00", typHours.StartTime.ToString("HH:mm"))
+        Assert.Equal("17:00", typHours.EndTime.ToString("HH:mm"))
+        Assert.Equal(0, clsOpenTimes.GetOpenTimesDataSet(typConnection, ReferenceType.SENDERRECEIVER, 16).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ImageIsStoredAgainstItsRecordAndReplaced()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typImage As New cls_ImageStore With {.ReferenceTypeID = 3, .ReferenceID = 50, .ImageContent = {1, 2, 3, 4}, .EnteredByID = 2, .EnteredDate = #2026-05-04#}
+
+        Assert.True(clsImageStore.SaveImageStore(typImage, typConnection))
+        Dim typRead As cls_ImageStore = clsImageStore.GetImageStore(" WHERE [ReferenceTypeID] = 3 AND [ReferenceID] = 50", typConnection)
+        Assert.Equal(New Byte() {1, 2, 3, 4}, typRead.ImageContent)
+        typRead.ImageContent = {9, 8}
+        typRead.LastUserID = 4
+        Assert.True(clsImageStore.SaveImageStore(typRead, typConnection))
+
+        Dim lstImages As List(Of cls_ImageStore) = clsImageStore.GetImageStoreList(" WHERE [ReferenceID] = 50", typConnection)
+        Assert.Single(lstImages)
+        Assert.Equal(New Byte() {9, 8}, lstImages(0).ImageContent)
+        Assert.Equal(2L, lstImages(0).EnteredByID)
+        Assert.Equal(4L, lstImages(0).LastUserID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ImportedPackageLabelIsFoundForItsBatchCardAndUndoneOnReversal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "BATCH_CARD").ID
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'AUTO_IMPORT_WORKCENTRE', 4)", New Hashtable From {{"@GroupID", lGroupID}}))
+        Assert.True(clsPackageDetailImport.InsertWMS_PackageDetailImport(New cls_WMS_PackageDetailImport With {.SSCC = "393000000000000017", .ProductCode = "FG1", .SerialBatch = "B100", .Quantity = 24,
+                                                                                                             .DateTimePrinted = #2026-05-04 10:15:00#, .DocumentID = 9, .DocumentType = 1, .ImportStatus = 1}, typConnection))
+        Dim lCount As Long = 0
+        Assert.True(clsPackageDetailImport.Count_PackageDetailImport(" WHERE [DocumentID] = 9", lCount, typConnection))
+        Assert.Equal(1L, lCount)
+
+        Dim typBatchCard As New cls_FML_BatchCard With {.ID = 9}
+        typBatchCard.FMWorkCentre.WorkCentreID = 4
+        Dim typLabel As New cls_WMS_PackageDetailImport With {.ProductCode = "FG1", .SerialBatch = "B100", .Quantity = 24, .DateTimePrinted = #2026-05-04 10:15:00#}
+        Assert.True(clsPackageDetailImport.FindImportedRecord(typBatchCard, typLabel, typConnection))
+        Assert.Equal("393000000000000017", typLabel.SSCC)
+
+        typBatchCard._IsReversal = True
+        Assert.True(clsPackageDetailImport.UndoImportedRecord(typBatchCard, typLabel, typConnection))
+        Assert.Equal(0L, clsPackageDetailImport.GetWMS_PackageDetailImport(typLabel.ID, typConnection).ImportStatus)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ServiceChargeIsNumberedAndSavedWithItsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "SERVICE_CHARGE", "WMS_ServiceCharge", "ServiceChargeNo", "SC")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D001', 'Acme Stores')"))
+        Dim lDebtorID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [Debtor] WHERE [DebtorNo] = 'D001'").Rows(0)(0))
+        Dim typCharge As New cls_WMS_ServiceCharge With {.DebtorID = lDebtorID, .WarehouseID = 1, .ChargeDate = #2026-05-04#, .CustomerReference = "PO-77", .SubTotal = 150D, .Tax = 15, .ChargeTotal = 165D}
+        typCharge.ServiceChargeLines = {New cls_WMS_ServiceChargeLine With {.ChargeQuantity = 10, .ChargeRate = 5, .LineTotal = 50, .Notes = "Handling"},
+                                        New cls_WMS_ServiceChargeLine With {.ChargeQuantity = 2, .ChargeRate = 50, .LineTotal = 100, .Notes = "Storage"}}
+
+        Dim sChargeNo As String = clsServiceCharge.InsertWMS_ServiceCharge(typCharge, WMS_CommonFunction.e_SystemType.WMS, typConnection)
+        Assert.StartsWith("SC", sChargeNo)
+        Dim typRead As cls_WMS_ServiceCharge = clsServiceCharge.GetWMS_ServiceCharge(typCharge.ID, typConnection, True)
+        Assert.Equal(sChargeNo, typRead.ServiceChargeNo)
+        Assert.Equal("Acme Stores", typRead.Customer.DebtorName)
+        Assert.Equal({"Handling", "Storage"}, typRead.ServiceChargeLines.Select(Function(l) l.Notes).ToArray)
+
+        ' An edit keeps only the lines the charge now holds.
+        typRead.ServiceChargeLines = {typRead.ServiceChargeLines(1)}
+        typRead.ChargeTotal = 110D
+        Assert.True(clsServiceCharge.UpdateWMS_ServiceCharge(typRead, typConnection))
+        typRead = clsServiceCharge.GetWMS_ServiceCharge(typCharge.ID, typConnection, True)
+        Assert.Equal(110D, typRead.ChargeTotal)
+        Assert.Equal({"Storage"}, typRead.ServiceChargeLines.Select(Function(l) l.Notes).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheMostSpecificChargingDefaultOfAPrincipalIsChosen()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEachID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "EACH", 0)
+        Dim lPalletID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PALLET", 0)
+        Assert.True(clsPrincipalDefault.InsertWMS_PrincipalDefault(New cls_PrincipalDefault With {.CustOrderChargingUOM = lEachID}, typConnection))
+        Assert.True(clsPrincipalDefault.InsertWMS_PrincipalDefault(New cls_PrincipalDefault With {.PrincipalID = 5, .WarehouseID = 1, .CustOrderChargingUOM = lPalletID}, typConnection))
+        Assert.True(clsPrincipalDefault.InsertWMS_PrincipalDefault(New cls_PrincipalDefault With {.PrincipalID = 5, .WarehouseID = 2, .CustOrderChargingUOM = lEachID, .Active = DBConnector.YesNoType.No}, typConnection))
+
+        Assert.Equal("PALLET", clsPrincipalDefault.GetPrincipalDefault(5, 1, 3, typConnection)._CO_ChargingUOMCode)
+        Assert.Equal("EACH", clsPrincipalDefault.GetPrincipalDefault(5, 2, 3, typConnection)._CO_ChargingUOMCode)
+        Assert.Equal("EACH", clsPrincipalDefault.GetPrincipalDefault(6, 1, 3, typConnection)._CO_ChargingUOMCode)
+        Assert.True(clsPrincipalDefault.Exists(New cls_PrincipalDefault With {.PrincipalID = 5, .WarehouseID = 2}, typConnection))
+        Assert.False(clsPrincipalDefault.Exists(New cls_PrincipalDefault With {.PrincipalID = 6, .WarehouseID = 2}, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheConsignmentDefaultsOfTheClosestSenderReceiverAndCustomerApply()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsSenderReceiverDefault.InsertSenderReceiverDefault(New cls_SenderReceiverDefault With {.ReceiverID = 8, .Active = DBConnector.YesNoType.Yes, .MandatoryWeightFlag = DBConnector.YesNoType.Yes}, typConnection))
+        Assert.True(clsSenderReceiverDefault.InsertSenderReceiverDefault(New cls_SenderReceiverDefault With {.SenderID = 3, .ReceiverID = 8, .DebtorID = 20, .Active = DBConnector.YesNoType.Yes, .ApplyHandUnloadFlag = DBConnector.YesNoType.Yes}, typConnection))
+
+        Dim typDefault As cls_SenderReceiverDefault = clsSenderReceiverDefault.GetSenderReceiverDefault(3, 8, 20, typConnection)
+        Assert.Equal(DBConnector.YesNoType.Yes, typDefault.ApplyHandUnloadFlag)
+        typDefault = clsSenderReceiverDefault.GetSenderReceiverDefault(4, 8, 21, typConnection)
+        Assert.Equal(DBConnector.YesNoType.Yes, typDefault.MandatoryWeightFlag)
+        Assert.Equal(DBConnector.YesNoType.No, typDefault.ApplyHandUnloadFlag)
+
+        typDefault.MandatoryCubicFlag = DBConnector.YesNoType.Yes
+        Assert.True(clsSenderReceiverDefault.UpdateSenderReceiverDefault(typDefault, typConnection))
+        Assert.Equal(DBConnector.YesNoType.Yes, clsSenderReceiverDefault.GetSenderReceiverDefault(typDefault.ID, typConnection).MandatoryCubicFlag)
+        Assert.True(clsSenderReceiverDefault.Exists(typDefault, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
