@@ -56,7 +56,7 @@ Public Class clsSignatureImage
             Dim hshParams As New Hashtable
 
             ' This key must equal the placeholder text written into the SQL for the image to bind.
-            hshParams.Item(sImageName) = typSignatureImage.ImageContent
+            hshParams.Item(sImageName) = DBStructure.clsImages.ImageToBytes(typSignatureImage.ImageContent, eImageDocType.Other, typConnection)
 
             UpdateSignatureImage = typConnection.dbcConnector.ExecSQL(sSQL, hshParams)
 
@@ -80,7 +80,7 @@ Public Class clsSignatureImage
 
             Dim hshParams As New Hashtable
 
-            hshParams.Item(sImageName) = typSignatureImage.ImageContent
+            hshParams.Item(sImageName) = DBStructure.clsImages.ImageToBytes(typSignatureImage.ImageContent, eImageDocType.Other, typConnection)
 
             InsertSignatureImage = typConnection.dbcConnector.ExecSQL(sSQL, hshParams)
 

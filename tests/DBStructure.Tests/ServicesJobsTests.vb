@@ -111,4 +111,41 @@ Public Class ServicesJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ASignatureSavedForAnInvoiceIsPrintedWithIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim bmpSignature As New Drawing.Bitmap(4, 2)
+        bmpSignature.SetPixel(1, 1, Drawing.Color.Black)
+        Assert.True(clsSignatureImage.InsertSignatureImage(New cls_SignatureImage With {.ImageContent = bmpSignature, .ReferenceID = 31, .ReferenceTypeEnum = EnumSignatureImageReferenceType.SalesOrder, .InvoiceID = 70}, typConnection))
+
+        Dim hstImages As New Hashtable
+        clsInvoice.SetInvoiceSignature(70, hstImages, "Signature", typConnection)
+        Dim imgPrinted As Drawing.Image = CType(hstImages("Signature"), Drawing.Image)
+        Assert.Equal(4, imgPrinted.Width)
+        Assert.Equal(Drawing.Color.Black.ToArgb, CType(imgPrinted, Drawing.Bitmap).GetPixel(1, 1).ToArgb)
+        clsInvoice.SetInvoiceSignature(71, hstImages, "Other", typConnection)
+        Assert.False(hstImages.ContainsKey("Other"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SupportNoteDocumentsAreListedWithTheirAuthorAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        Dim lUserID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [User] WHERE [Username] = 'ANNA'").Rows(0)(0))
+        Assert.True(clsDocument_Support_Note.InsertDocument_Support_Note(New cls_Document_Support_Note With {.SupportNoteID = 5, .CreateByID = lUserID, .DocumentPath = "\\server\support", .DocumentName = "screenshot.rtf"}, typConnection))
+
+        Dim drDocument As DataRow = clsDocument_Support_Note.GetDocument_Support_Note_SupportNoteID(5, typConnection).Tables(0).Rows(0)
+        Assert.Equal("ANNA", drDocument("Username").ToString)
+        Dim typDocument As cls_Document_Support_Note = clsDocument_Support_Note.GetDocument_Support_Note(CLng(drDocument("ID")), typConnection)
+        Assert.Equal("screenshot.rtf", typDocument.DocumentName)
+        typDocument.DocumentName = "screenshot-2.rtf"
+        Assert.True(clsDocument_Support_Note.UpdateDocument_Support_Note(typDocument, typConnection))
+        Assert.Equal("screenshot-2.rtf", clsDocument_Support_Note.GetDocument_Support_Note(typDocument.ID, typConnection).DocumentName)
+
+        Assert.True(clsDocument_Support_Note.DeleteDocument_Support_Note(typDocument, typConnection))
+        Assert.Equal(0, clsDocument_Support_Note.GetDocument_Support_Note_SupportNoteID(5, typConnection).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
