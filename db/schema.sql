@@ -13775,9 +13775,9 @@ CREATE TABLE [SyncLogStatus] (
     [SyncStatus] INT NOT NULL DEFAULT 0,
     [LastPostSyncGUID] UNIQUEIDENTIFIER NULL,
     [SyncConfigID] INT NOT NULL DEFAULT 0,
-    [SyncRequestDateTime] DATETIME NULL,
-    [LastGetSyncDateTime] DATETIME NULL,
-    [LastPostSyncDateTime] DATETIME NULL,
+    [SyncRequestDateTime] DATETIMEOFFSET NULL,
+    [LastGetSyncDateTime] DATETIMEOFFSET NULL,
+    [LastPostSyncDateTime] DATETIMEOFFSET NULL,
     [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
@@ -14007,7 +14007,7 @@ CREATE TABLE [SysData] (
     [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
--- Errors logged by the programs (cls_Error), and users' saved grid layouts (clsGridLayouts, which numbers its own rows).
+-- Errors logged by the programs (cls_Error), and users' saved grid layouts (clsGridLayouts: a new row takes its ID from the identity).
 CREATE TABLE [ErrorLog] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [UserID] INT NOT NULL DEFAULT 0,
@@ -14018,7 +14018,7 @@ CREATE TABLE [ErrorLog] (
 )
 GO
 CREATE TABLE [GridLayouts] (
-    [ID] INT NOT NULL PRIMARY KEY,
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [UniqueViewName] NVARCHAR(255) NULL,
     [Layout] NVARCHAR(MAX) NULL,
     [UserCode] NVARCHAR(255) NULL,

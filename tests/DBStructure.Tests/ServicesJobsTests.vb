@@ -148,4 +148,103 @@ Public Class ServicesJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AGridsColumnHeadingIsKeptPerLanguage()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddParam(typConnection, "SYS_PREFERENCES", "LANGCOMBO", 0, 1)
+        Assert.True(clsGridInfo.SaveGridInfo({New cls_GridInfo With {.Name = "frmSvcListing", .DBFieldName = "Code", .HeaderText = "Code", .ColWidth = 80, .Position = 1}}, typConnection))
+        Dim lColumnID As Long = CLng(clsGridInfo.GetGridInfoLines("frmSvcListing", typConnection).Tables(0).Rows(0)("ID"))
+
+        ' A user working in another language renames the column for that language only, twice.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        Assert.True(clsGridInfo.SaveGridInfo({New cls_GridInfo With {.ID = lColumnID, .Name = "frmSvcListing", .DBFieldName = "Code", .HeaderText = "Codigo", .ColWidth = 90, .Position = 1}}, typConnection))
+        Assert.True(clsGridInfo.SaveGridInfo({New cls_GridInfo With {.ID = lColumnID, .Name = "frmSvcListing", .DBFieldName = "Code", .HeaderText = "Cod.", .ColWidth = 95, .Position = 1}}, typConnection))
+        Dim drColumn As DataRow = clsGridInfo.GetGridInfoLines("frmSvcListing", typConnection).Tables(0).Rows(0)
+        Assert.Equal("Cod.", drColumn("HeaderText").ToString)
+        Assert.Equal(95, CInt(drColumn("ColWidth")))
+        Assert.True(clsGridInfo_ML.IsExist_GridInfo_ML(lColumnID, 2, typConnection))
+
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        drColumn = clsGridInfo.GetGridInfoLines("frmSvcListing", typConnection).Tables(0).Rows(0)
+        Assert.Equal("Code", drColumn("HeaderText").ToString)
+        Assert.Equal(80, CInt(drColumn("ColWidth")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheLastSyncOfAClassIsKeptWithItsGuids()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim gGet As Guid = Guid.NewGuid, gPost As Guid = Guid.NewGuid
+        Dim dtoRequest As New DateTimeOffset(2026, 5, 4, 14, 5, 9, TimeSpan.FromHours(2))
+        Dim typStatus As New cls_SyncLogStatus With {.ClassName = "cls_Debtor", .SyncRequestDateTime = dtoRequest, .LastGetSyncDateTime = dtoRequest, .LastGetSyncGUID = gGet,
+                                                     .WarehouseID = 1, .SyncStatus = SyncStatus.Completed, .LastPostSyncDateTime = dtoRequest, .LastPostSyncGUID = gPost, .SyncConfigID = 6}
+
+        Assert.False(clsSyncLogStatus.IsExist_SyncLogStatus("cls_Debtor", typConnection))
+        Assert.True(clsSyncLogStatus.InsertSyncLogStatus(typStatus, typConnection))
+        Dim lstStatus As List(Of cls_SyncLogStatus) = clsSyncLogStatus.GetSyncLogStatusList(" WHERE [ClassName] = 'cls_Debtor'", typConnection)
+        Assert.Single(lstStatus)
+        Assert.Equal(gGet, lstStatus(0).LastGetSyncGUID)
+        Assert.Equal(gPost, lstStatus(0).LastPostSyncGUID)
+        Assert.Equal(dtoRequest.UtcDateTime, lstStatus(0).SyncRequestDateTime.UtcDateTime)
+        Assert.True(clsSyncLogStatus.IsExist_SyncLogStatus("cls_Debtor", typConnection))
+        Assert.False(clsSyncLogStatus.IsExist_SyncLogStatus("cls_Debtor", typConnection, lstStatus(0).ID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AUsersGridLayoutIsSavedUnderItsViewAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim clsLayouts As New clsGridLayouts(typConnection, typConnection.chlHandler)
+
+        Dim drNew As DataRow = clsLayouts.New_row()
+        Assert.Equal("NewRecord", drNew("UniqueViewName").ToString)
+        Assert.True(clsLayouts.Update_row(CLng(drNew("ID")), "<layout cols='3'/>", "Debtors by state", "ANNA", "Accounts", "frmDebtorListing", "grdDebtors"))
+        Dim drSaved As DataRow = clsLayouts.Requery().Rows(0)
+        Assert.Equal("Debtors by state", drSaved("UniqueViewName").ToString)
+        Assert.Equal("<layout cols='3'/>", drSaved("Layout").ToString)
+        Assert.Equal("grdDebtors", drSaved("GridName").ToString)
+
+        Assert.True(clsLayouts.Delete_GridLayouts_row(CLng(drNew("ID"))))
+        Assert.Equal(0, clsLayouts.Requery().Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABarcodeScanIsLoggedAndItsQuantityCorrected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.False(clsBarcodeScanLog.InsertBarcodeScanLog(New cls_BarcodeScanLog With {.Barcode = ""}, typConnection))
+        Assert.Contains("[Barcode] cannot be empty.", typConnection.chlHandler.GetMessageHistory())
+        typConnection = TestDatabase.Connect()
+        Assert.True(clsBarcodeScanLog.InsertBarcodeScanLog(New cls_BarcodeScanLog With {.Barcode = "CN0001-01", .ScanDate = #2026-05-04 07:45:00#, .UserID = 3, .DepotID = 2, .ManifestID = 9, .ScanQuantity = 1, .CNItemLineID = 14}, typConnection))
+
+        Dim typScan As cls_BarcodeScanLog = clsBarcodeScanLog.GetBarcodeScanLog(" WHERE [Barcode] = 'CN0001-01'", typConnection)
+        Assert.Equal(14L, typScan.CNItemLineID)
+        typScan.ScanQuantity = 3
+        Assert.True(clsBarcodeScanLog.UpdateBarcodeScanLog(typScan, typConnection))
+        Assert.Equal(3D, clsBarcodeScanLog.GetBarcodeScanLog(typScan.ID, typConnection).ScanQuantity)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AQuestionSetIsSavedWithItsQuestionsInOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typSet As New cls_TMS_QuestionSet With {.Code = "PRETRIP", .Description = "Pre-trip checks"}
+        typSet.Lines.Add(New cls_TMS_QuestionSetLine With {.LineNo = 1, .QuestionID = 11})
+        typSet.Lines.Add(New cls_TMS_QuestionSetLine With {.LineNo = 2, .QuestionID = 12})
+
+        Assert.True(clsQuestionSet.InsertTMS_QuestionSet(typSet, typConnection))
+        Assert.True(clsQuestionSet.IsExist_TMS_QuestionSet("PRETRIP", 0, typConnection))
+        Assert.False(clsQuestionSet.IsExist_TMS_QuestionSet("PRETRIP", typSet.ID, typConnection))
+        Dim dtvLines As DataView = typConnection.dbcConnector.GetDataView(clsQuestionSetLine.GetSQL_TMS_QuestionSetLine(" WHERE [QuestionSetID] = " & typSet.ID & " ORDER BY [LineNo]", typConnection))
+        Assert.Equal({11L, 12L}, Enumerable.Range(0, dtvLines.Count).Select(Function(i) clsQuestionSetLine.Populate_TMS_QuestionSetLine(dtvLines, typConnection, i).QuestionID).ToArray)
+
+        ' An edit saves the set's questions as it now holds them.
+        typSet.Description = "Daily pre-trip checks"
+        typSet.Lines.RemoveAt(0)
+        Assert.True(clsQuestionSet.UpdateTMS_QuestionSet(typSet, typConnection))
+        Assert.Equal("Daily pre-trip checks", clsQuestionSet.GetTMS_QuestionSet(typSet.ID, typConnection).Description)
+        Assert.Equal(12L, clsQuestionSetLine.GetTMS_QuestionSetLine(" WHERE [QuestionSetID] = " & typSet.ID, typConnection).QuestionID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
