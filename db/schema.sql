@@ -6846,6 +6846,7 @@ CREATE TABLE [TriggerQueue_ManifestLine] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [TriggerQueueID] INT NOT NULL DEFAULT 0,
     [ManifestLineID] INT NOT NULL DEFAULT 0,
+    [TriggerActionEnum] INT NOT NULL DEFAULT 0,
     [CompletedFlag] INT NOT NULL DEFAULT 0,
     [CompletedDateTime] DATETIME NULL,
     [ConsolidationGUID] NVARCHAR(255) NULL,
@@ -14038,9 +14039,9 @@ CREATE TABLE [SyncLogStatus] (
     [SyncStatus] INT NOT NULL DEFAULT 0,
     [LastPostSyncGUID] UNIQUEIDENTIFIER NULL,
     [SyncConfigID] INT NOT NULL DEFAULT 0,
-    [SyncRequestDateTime] DATETIME NULL,
-    [LastGetSyncDateTime] DATETIME NULL,
-    [LastPostSyncDateTime] DATETIME NULL,
+    [SyncRequestDateTime] DATETIMEOFFSET NULL,
+    [LastGetSyncDateTime] DATETIMEOFFSET NULL,
+    [LastPostSyncDateTime] DATETIMEOFFSET NULL,
     [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
@@ -14270,7 +14271,7 @@ CREATE TABLE [SysData] (
     [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
--- Errors logged by the programs (cls_Error), and users' saved grid layouts (clsGridLayouts, which numbers its own rows).
+-- Errors logged by the programs (cls_Error), and users' saved grid layouts (clsGridLayouts: a new row takes its ID from the identity).
 CREATE TABLE [ErrorLog] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [UserID] INT NOT NULL DEFAULT 0,
@@ -14281,7 +14282,7 @@ CREATE TABLE [ErrorLog] (
 )
 GO
 CREATE TABLE [GridLayouts] (
-    [ID] INT NOT NULL PRIMARY KEY,
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [UniqueViewName] NVARCHAR(255) NULL,
     [Layout] NVARCHAR(MAX) NULL,
     [UserCode] NVARCHAR(255) NULL,
@@ -14376,6 +14377,125 @@ INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWid
     ('frmClientPreferencesListing', 'Code', 'Code', 1, 120, 1),
     ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
     ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
+GO
+-- Changes to watched records waiting for their actions (clsTriggerQueue): the record's reference type and ID, the
+-- field with its old and new value; each action done is kept in the per-type table (TriggerQueue_ManifestLine, ...).
+CREATE TABLE [TriggerQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [FieldName] NVARCHAR(255) NULL,
+    [OldValue] NVARCHAR(MAX) NULL,
+    [NewValue] NVARCHAR(MAX) NULL,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [NumField3] INT NOT NULL DEFAULT 0,
+    [LogDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Package labels printed on a production line and imported against their batch card (clsPackageDetailImport:
+-- DocumentType 1 a batch card, ImportStatus 1 imported and waiting, 0 undone).
+CREATE TABLE [WMS_PackageDetailImport] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FinishedGoodID] INT NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [SSCC] NVARCHAR(50) NULL,
+    [ProductCode] NVARCHAR(50) NULL,
+    [ManufacturingDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [SerialBatch] NVARCHAR(50) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [DateTimePrinted] DATETIME NULL,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [ImportStatus] INT NOT NULL DEFAULT 0
+)
+GO
+-- The batch card preferences that the package label import reads (clsDefaultValueVar "BATCH_CARD"): the work
+-- centre whose batch cards take their labels from the import (AUTO_IMPORT_WORKCENTRE, its DefaultID the work centre).
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'BATCH_CARD', 'Batch cards')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'AUTO_IMPORT_WORKCENTRE', 'The work centre whose package labels are imported')
+GO
+-- Service charges raised against a principal's customer (clsServiceCharge, numbered by SERVICE_CHARGE or
+-- IMS_SERVICE_CHARGE) and their lines (clsServiceChargeLine).
+CREATE TABLE [WMS_ServiceCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeNo] NVARCHAR(20) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(50) NULL,
+    [ChargeTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Generated] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ServiceChargeLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A principal's charging units by warehouse and product group (clsPrincipalDefault; 0 stands for any), and the
+-- consignment defaults of a sender, receiver and customer (clsSenderReceiverDefault; 0 stands for any).
+CREATE TABLE [WMS_PrincipalDefault] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [CustOrderChargingUOM] INT NOT NULL DEFAULT 0,
+    [StockOrderChargingUOM] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
+CREATE TABLE [SenderReceiverDefault] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [ApplyConMinimumFlag] INT NOT NULL DEFAULT 0,
+    [DoNotApplyConMinimumFlag] INT NOT NULL DEFAULT 0,
+    [ApplyHandUnloadFlag] INT NOT NULL DEFAULT 0,
+    [DoNotApplyHandUnloadFlag] INT NOT NULL DEFAULT 0,
+    [MandatoryWeightFlag] INT NOT NULL DEFAULT 0,
+    [MandatoryCubicFlag] INT NOT NULL DEFAULT 0,
+    [ConsolidateInwardConsignments] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A warehouse's aisles (clsBinLocationByAisle, which appends " WHERE Aisle = n [AND WarehouseID = w]" or
+-- " WHERE WarehouseID = w"): each aisle of the bin locations once, with its letter (aisle 1 is A).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('frmBinLocationsbyAisleListbox',
+    'SELECT * FROM (SELECT DISTINCT B.[WarehouseID], B.[Aisle], CHAR(64 + B.[Aisle]) AS [AlphaAisleCode] FROM [WMS_BinLocation] B WHERE B.[Aisle] BETWEEN 1 AND 26) AS [Aisles]',
+    'Aisles')
 GO
 -- Where an import template's column goes straight into a pricing table (clsImport: a template field's NumField9,
 -- and NumField8 for quantity break pricing codes, name one of these by ID; CreateTemplateFromPricingCode finds
