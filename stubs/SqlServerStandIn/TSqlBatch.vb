@@ -1,7 +1,7 @@
 ' Stands in for SQL Server's reading of a T-SQL batch: splits the batch into statements, reads
 ' IF ... [ELSE ...] and BEGIN ... END for the command to choose a branch, and rewrites, in each statement, only what
 ' SQLite lacks (TOP n, ISNULL, N'..', @@IDENTITY, DELETE without FROM or with a join, IDENTITY columns, date parts,
-' CONVERT and date CASTs, (MAX) lengths, SYS.COLUMNS, SYS.TABLES, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
+' CONVERT and date and decimal CASTs, decimal columns, (MAX) lengths, SYS.COLUMNS, SYS.TABLES, SYS.DM_EXEC_SESSIONS and @@SPID, OBJECT_ID and COL_LENGTH, EXEC ('batch'), RAISERROR, [alias] = expression in a SELECT
 ' list, + joining text, UPDATE ... SET [T.]c ... FROM and DELETE a FROM that name the target in the FROM (by the table or an alias),
 ' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
 ' CROSS / OUTER APPLY, FOR XML PATH(''), STRING_AGG ... WITHIN GROUP, WHILE and cursors, variables set inside a statement, the database's functions and EXEC of its
@@ -68,6 +68,8 @@ Friend Class TSqlStatement
     Public Sql As String
     ''' <summary>For DECLARE and SET: each variable with the SQLite expression giving its value (Nothing: NULL).</summary>
     Public Variables As New List(Of KeyValuePair(Of String, String))
+    ''' <summary>For DECLARE: each variable's declared T-SQL type.</summary>
+    Public VariableTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>For IF: the statements run when the condition (Sql, a SELECT giving 1 or 0) holds, and the others.</summary>
     Public ThenPart As New List(Of TSqlStatement)
     Public ElsePart As New List(Of TSqlStatement)
@@ -491,6 +493,9 @@ Friend Module TSqlBatch
                 Dim iEquals = lstPart.FindIndex(Function(t) t.IsSymbol("="))
                 If iEquals >= 0 Then sValue = Rewrite(lstPart.GetRange(iEquals + 1, lstPart.Count - iEquals - 1))
                 st.Variables.Add(New KeyValuePair(Of String, String)(lstPart(iVar).Text, sValue))
+                Dim iType = NextSignificant(lstPart, iVar)
+                If iType >= 0 AndAlso lstPart(iType).IsWord("AS") Then iType = NextSignificant(lstPart, iType)
+                If iType >= 0 Then st.VariableTypes(lstPart(iVar).Text) = Join(lstPart, iType, If(iEquals >= 0, iEquals, lstPart.Count) - 1).Trim()
             Next
             Return st
         End If
@@ -945,6 +950,9 @@ Friend Module TSqlBatch
                 lst(i) = New Token(TokenKind.Word, "last_insert_rowid()")
             ElseIf tok.IsWord("@@ROWCOUNT") Then
                 lst(i) = New Token(TokenKind.Word, "changes()")
+            ElseIf tok.IsWord("@@SPID") Then
+                ' @@SPID: the session's id, as SYS.DM_EXEC_SESSIONS holds it.
+                lst(i) = New Token(TokenKind.Word, "1")
             ElseIf tok.IsWord("SCOPE_IDENTITY") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "last_insert_rowid")
             ElseIf tok.IsWord("RIGHT") AndAlso bCall Then
@@ -1042,7 +1050,29 @@ Friend Module TSqlBatch
                 Next
                 If iAs > 0 Then
                     Dim iType = NextSignificant(lst, iAs)
-                    If lst(iType).IsWord(_DateTypes) OrElse lst(iType).IsWord("BIT") Then
+                    ' CAST(CAST(x AS DECIMAL(p, s)) AS NVARCHAR(n)): SQL Server writes the decimal with its s places (2.500).
+                    Dim iInnerScale As Integer = -1
+                    Dim iInner = NextSignificant(lst, iNext)
+                    Dim iInnerOpen = If(iInner >= 0, NextSignificant(lst, iInner), -1)
+                    If lst(iType).IsWord(_TextTypes) AndAlso lst(iInner).IsWord("CAST") AndAlso iInnerOpen >= 0 AndAlso lst(iInnerOpen).IsSymbol("(") AndAlso
+                       PrevSignificant(lst, iAs) = MatchingParen(lst, iInnerOpen) Then
+                        Dim iInnerAs = lst.FindLastIndex(MatchingParen(lst, iInnerOpen), Function(t) t.IsWord("AS"))
+                        If iInnerAs > iInnerOpen Then iInnerScale = DecimalScale(lst, NextSignificant(lst, iInnerAs))
+                    End If
+                    Dim iScale = DecimalScale(lst, iType)
+                    If iInnerScale >= 0 Then
+                        lst.RemoveRange(iAs, iClose - iAs + 1)
+                        lst.Insert(iAs, New Token(TokenKind.Word, " AS v) WHERE v IS NOT NULL)"))
+                        lst(iNext) = New Token(TokenKind.Space, " ")
+                        lst(i) = New Token(TokenKind.Word, "(SELECT printf('%." & iInnerScale & "f', v) FROM (SELECT")
+                    ElseIf iScale >= 0 Then
+                        ' CAST(x AS DECIMAL(p, s)): SQL Server rounds to s places and keeps the fraction in arithmetic
+                        ' (CAST(7 AS DECIMAL(18,2)) / 2 = 3.5); SQLite's CAST keeps 7 an integer, and every place.
+                        ' With no places (DECIMAL(18,0)) the value stays whole, and is written so (5, not 5.0).
+                        lst.RemoveRange(iAs, iClose - iAs)
+                        lst.Insert(iAs, New Token(TokenKind.Word, " AS REAL), " & iScale & If(iScale = 0, ") AS INTEGER", "")))
+                        lst(i) = New Token(TokenKind.Word, If(iScale = 0, "CAST(ROUND(CAST", "ROUND(CAST"))
+                    ElseIf lst(iType).IsWord(_DateTypes) OrElse lst(iType).IsWord("BIT") Then
                         Dim sType = Join(lst, iType, iClose - 1).Trim()
                         lst.RemoveRange(iAs, iClose - iAs)
                         lst.Insert(iNext + 1, New Token(TokenKind.Text, "'" & sType & "'"))
@@ -1082,6 +1112,11 @@ Friend Module TSqlBatch
                    NextSignificant(lst, iNext) >= 0 AndAlso lst(NextSignificant(lst, iNext)).IsWord("OBJECTS") Then
                 lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
                 lst.Insert(i, New Token(TokenKind.Word, SysObjects))
+            ElseIf tok.IsWord("SYS") AndAlso iNext >= 0 AndAlso lst(iNext).IsSymbol(".") AndAlso
+                   NextSignificant(lst, iNext) >= 0 AndAlso lst(NextSignificant(lst, iNext)).IsWord("DM_EXEC_SESSIONS") Then
+                ' SYS.DM_EXEC_SESSIONS: the one session (@@SPID), at SQL Server's default isolation, READ COMMITTED (2).
+                lst.RemoveRange(i, NextSignificant(lst, iNext) - i + 1)
+                lst.Insert(i, New Token(TokenKind.Word, "(SELECT 1 AS session_id, 2 AS transaction_isolation_level)"))
             ElseIf tok.IsWord("SYSOBJECTS") AndAlso Not bCall Then
                 ' sysobjects: SQL Server's older catalogue of the same objects (id, xtype, category).
                 lst(i) = New Token(TokenKind.Word, "(SELECT o.name AS name, o.object_id AS id, o.type AS xtype, o.type AS type, 0 AS category, o.create_date AS crdate FROM " & SysObjects & " AS o)")
@@ -1782,8 +1817,37 @@ Friend Module TSqlBatch
                 lst.Insert(iType, New Token(TokenKind.Word, "INTEGER"))
             ElseIf lst(iType).IsWord(_TextTypes) Then
                 lst.Insert(iTypeEnd + 1, New Token(TokenKind.Word, " COLLATE NOCASE"))
+            ElseIf lst(iType).IsWord(_DecimalTypes) Then
+                ' DECIMAL(18,6): SQLite would keep 10 as an integer and divide it as one (10 / 4 = 2); SQL Server's
+                ' decimals keep their fraction (2.5). "DECIMAL REAL" gives SQLite's REAL affinity, and the command
+                ' reads the column as a decimal again (DecimalColumn).
+                lst.Insert(iType + 1, New Token(TokenKind.Word, " " & DecimalMarker))
             End If
         Next
     End Sub
+
+    ''' <summary>SQL Server's exact numeric types, whose values keep their fraction in arithmetic.</summary>
+    Private ReadOnly _DecimalTypes As String() = {"DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY"}
+
+    ''' <summary>The word that follows a decimal column's type in SQLite's declaration (RewriteColumns).</summary>
+    Public Const DecimalMarker As String = "REAL"
+
+    ''' <summary>Whether SQLite's declared type of a result column is a decimal column's (RewriteColumns).</summary>
+    Public Function DecimalColumn(sDeclared As String) As Boolean
+        If String.IsNullOrEmpty(sDeclared) Then Return False
+        Dim asWords = sDeclared.Split("("c)(0).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Return asWords.Length = 2 AndAlso Array.IndexOf(_DecimalTypes, asWords(0).ToUpperInvariant()) >= 0 AndAlso asWords(1).Equals(DecimalMarker, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>The scale of the decimal type at iType: DECIMAL(p, s) s, DECIMAL(p) and DECIMAL 0, MONEY 4; -1 for other types.</summary>
+    Private Function DecimalScale(lst As List(Of Token), iType As Integer) As Integer
+        If iType < 0 OrElse Not lst(iType).IsWord(_DecimalTypes) Then Return -1
+        If lst(iType).IsWord("MONEY", "SMALLMONEY") Then Return 4
+        Dim iOpen = NextSignificant(lst, iType)
+        If iOpen < 0 OrElse Not lst(iOpen).IsSymbol("(") Then Return 0
+        Dim lstArgs = SplitTopLevel(lst, iOpen + 1, MatchingParen(lst, iOpen) - 1)
+        If lstArgs.Count < 2 Then Return 0
+        Return CInt(Join(lstArgs(1), 0, lstArgs(1).Count - 1).Trim())
+    End Function
 
 End Module

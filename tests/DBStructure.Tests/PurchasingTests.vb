@@ -2,12 +2,12 @@
 Public Class PurchasingTests
 
     ''' <summary>The AUTO_NUMBER parameter PURCHASE_ORDER that numbers the orders (table, column, prefix, digits, starting number).</summary>
-    Private Shared Sub SeedOrderNumbering(typConnection As clsConnectionVars)
+    Friend Shared Sub SeedOrderNumbering(typConnection As clsConnectionVars)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'PURCHASE_ORDER', 'Purchase order', 'PurchaseOrder', 'OrderNo', 'PO', '', 4, 1)"))
     End Sub
 
     ''' <summary>A product with a unit of measure that holds ConversionQty of its stock unit; returns the unit's ID.</summary>
-    Private Shared Function SeedProductUOM(typConnection As clsConnectionVars, ByRef lProductID As Long, decConversionQty As Decimal) As Long
+    Friend Shared Function SeedProductUOM(typConnection As clsConnectionVars, ByRef lProductID As Long, decConversionQty As Decimal) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
         lProductID = typConnection.dbcConnector.Identity
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('UOM', 'CTN', 'Carton')"))
@@ -23,7 +23,7 @@ Public Class PurchasingTests
     End Function
 
     ''' <summary>A new order from supplier 7 into warehouse 1, status Entered: one line of 3 cartons at 2.50.</summary>
-    Private Shared Function NewOrder(typConnection As clsConnectionVars, lProductID As Long, lUOMID As Long) As cls_PurchaseOrder
+    Friend Shared Function NewOrder(typConnection As clsConnectionVars, lProductID As Long, lUOMID As Long) As cls_PurchaseOrder
         Dim typOrder As New cls_PurchaseOrder With {.SupplierID = 7, .SupplierName = "Acme Supplies", .WarehouseID = 1, .OrderDate = Today, .Reference = "Q-1", .OrderTypeID = SeedStandardOrderType(typConnection), .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
         typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
         typOrder.SubTotal = 7.5

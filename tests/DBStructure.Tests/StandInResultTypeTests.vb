@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The types of the columns that the stand-in gives back where SQL Server types an expression (a function's
-''' RETURNS type, ISNULL's first argument's), through the calls that read them.
+''' RETURNS type, ISNULL's first argument's), and the values of decimals (columns and CASTs), through the calls that read them.
 ''' </summary>
 Public Class StandInResultTypeTests
 
@@ -48,6 +48,54 @@ Public Class StandInResultTypeTests
             frmPreferences.Show()
             Assert.Single(frmPreferences.Controls.Find("txtDefault_DEFAULT_STATE", True))
         End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptListsTheSupplierWithItsMinimumInOrderUnitsRoundedUp()
+        ' CEILING(WMS_ProdWH.MinOrderQty / ProdAltUOM.ConversionQty) over DECIMAL columns: 30 of stock in cartons of 12
+        ' is 2.5 cartons, 3 rounded up (SQLite divided 30 by 12 as integers, 2).
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        PurchasingTests.SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = PurchasingTests.NewOrder(typConnection, lProductID, lUOMID)
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWH] SET [MinOrderQty] = 30, [OrderMultiple] = 24 WHERE [ProductID] = @ProductID", New Hashtable From {{"@ProductID", lProductID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'A-01', 'Aisle A')"))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+        typOrder._OrigStatusID = typOrder.StatusID
+        typOrder.StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection))
+        typOrder._IsReceipt = True
+        typOrder.ReceiptDate = Today
+        With typOrder.PurchaseOrderLines(0)
+            .QtyReceived = 3
+            .BatchDetailLines.Add(New cls_PurchaseOrderBatchDetail With {.SerialBatch = "B1", .BinLocationID = lBinID, .QtyOrdered = 3, .QtyReceived = 3, .UnitCost = 2.5})
+        End With
+
+        Assert.True(clsPurchaseOrder.UpdatePurchaseOrder(typOrder, False, typConnection))
+
+        Dim typSupplierProduct As cls_WMS_SupplierProduct = clsSupplierProduct.GetWMS_SupplierProduct(7, lProductID, lUOMID, typConnection)
+        Assert.Equal(3D, CDec(typSupplierProduct.MinOrderQty))
+        Assert.Equal(2D, CDec(typSupplierProduct.OrderMultiple))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BatchCardLineTargetIsReadInKilogramsToThreePlaces()
+        ' CAST(CAST([TargetAmount] AS DECIMAL(10,3)) AS NVARCHAR(50)) + ' Kg': rounded to three places and written with all three.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typCard As New cls_FML_BatchCard With {.ID = 1}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = 5, .StdQuantity = 10, .TargetAmount = 2.5D, ._SOHConvQty = 1},
+                              New cls_FML_BatchCardLine With {.ProductID = 6, .StdQuantity = 10, .TargetAmount = 1.23456D, ._SOHConvQty = 1}}
+        Assert.True(clsBatchCardLine.SaveBatchCardLines(typCard, typConnection))
+
+        Dim dtvLines As DataView = clsBatchCardLine.GetBatchCardLines(1, typConnection)
+
+        dtvLines.Sort = "ProductID"
+        Assert.Equal("2.500 Kg", dtvLines(0)("TargetAmount").ToString())
+        Assert.Equal("1.235 Kg", dtvLines(1)("TargetAmount").ToString())
+        Assert.Equal(1.235D, clsBatchCardLine.Populate_FML_BatchCardLine(dtvLines, typConnection, 1).TargetAmount)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

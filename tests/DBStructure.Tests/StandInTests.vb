@@ -210,14 +210,14 @@ Public Class StandInTests
 
     <Fact>
     Public Sub ClientPreferencesListingNamesTheServerAndItsDatabase()
-        ' The dialog's Load reads SELECT SERVERPROPERTY('servername').
+        ' The dialog's Load reads SELECT SERVERPROPERTY('servername') and the connector's SQLIsolation.
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Using frm As New frmClientPreferencesListing(typConnection)
             frm.Mode = ICS_Enums.enumFormOpeningMode.NormalMode
             frm.Show()
             Dim sLabel As String = frm.Controls.Find("lblSQLIsolationInUse", True)(0).Text
-            Assert.StartsWith("DB Server " & Environment.MachineName & ", using ", sLabel)
-            Assert.EndsWith(" in database " & typConnection.dbcConnector.DatabaseName, sLabel)
+            ' SQLIsolation reads sys.dm_exec_sessions for @@SPID: SQL Server's default, READ COMMITTED, is SQLIsolation_Committed.
+            Assert.Equal("DB Server " & Environment.MachineName & ", using SQL Isolation level READ UNCOMMITTED in database " & typConnection.dbcConnector.DatabaseName, sLabel)
         End Using
         ' Load reported nothing (the listing's grid statement, SQL_Statements 'frmClientPreferencesListing', is still to write).
         Assert.DoesNotContain("_Load:", typConnection.chlHandler.GetMessageHistory())
