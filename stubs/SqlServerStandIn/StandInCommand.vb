@@ -512,16 +512,44 @@ Public Class StandInCommand
             End While
             tbl.Columns.Add(sUnique, typ)
         Next
+        Dim lstRows As New List(Of Object())
         While bRow
             Dim aoValues(rdr.FieldCount - 1) As Object
             rdr.GetValues(aoValues)
             For i As Integer = 0 To aoValues.Length - 1
                 If atypColumns(i) IsNot Nothing Then aoValues(i) = ToClrValue(aoValues(i), atypColumns(i))
             Next
-            tbl.Rows.Add(aoValues)
+            lstRows.Add(aoValues)
             bRow = rdr.Read()
         End While
+        ' SQLite types an expression's column by its first row's value: ISNULL(SUM(x), 0) or CASE ... THEN 0 gives a whole
+        ' number there and 2.5 further down, which the column would cut to 2. SQL Server gives the column one type for
+        ' all rows: the widest number its rows hold (text among numbers: each value as it is).
+        For i As Integer = 0 To tbl.Columns.Count - 1
+            If atypColumns(i) IsNot Nothing Then Continue For
+            Dim iRank As Integer = NumberRank(tbl.Columns(i).DataType)
+            If iRank = 0 Then Continue For
+            Dim typWidest As Type = tbl.Columns(i).DataType
+            For Each aoRow In lstRows
+                If TSqlDates.IsNull(aoRow(i)) Then Continue For
+                Dim iValueRank As Integer = NumberRank(aoRow(i).GetType())
+                If iValueRank = 0 Then typWidest = GetType(Object) : Exit For
+                If iValueRank > iRank Then iRank = iValueRank : typWidest = aoRow(i).GetType()
+            Next
+            tbl.Columns(i).DataType = typWidest
+        Next
+        For Each aoRow In lstRows
+            tbl.Rows.Add(aoRow)
+        Next
         tbl.AcceptChanges()
         Return tbl
+    End Function
+
+    ''' <summary>How wide a number type is: 1 whole numbers, 2 floating point, 3 decimal; 0 for other types.</summary>
+    Private Shared Function NumberRank(typ As Type) As Integer
+        If typ Is GetType(Byte) OrElse typ Is GetType(Short) OrElse typ Is GetType(Integer) OrElse typ Is GetType(Long) Then Return 1
+        If typ Is GetType(Single) OrElse typ Is GetType(Double) Then Return 2
+        If typ Is GetType(Decimal) Then Return 3
+        Return 0
     End Function
 End Class

@@ -2,12 +2,12 @@
 Public Class CustomerOrderTests
 
     ''' <summary>The AUTO_NUMBER parameter CUSTOMER_ORDER that numbers customer orders: table, column, prefix, digits and starting number.</summary>
-    Private Shared Sub AddOrderNumbering(ByVal typConnection As clsConnectionVars)
+    Friend Shared Sub AddOrderNumbering(ByVal typConnection As clsConnectionVars)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CUSTOMER_ORDER', 'Customer Order', 'CustomerOrder', 'OrderNo', 'CO', '', 6, 1)"))
     End Sub
 
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an order's address calls no geocoder.</summary>
-    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+    Friend Shared Function ConnectWithoutGeocoding() As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
@@ -16,26 +16,26 @@ Public Class CustomerOrderTests
     End Function
 
     ''' <summary>A CUSTOMER_ORDER_PHYSICAL_STATUS parameter (NumField1 holds eCustOrdPhysicalStatus); returns its ID.</summary>
-    Private Shared Function AddOrderStatus(ByVal typConnection As clsConnectionVars, ByVal eStatus As eCustOrdPhysicalStatus) As Long
+    Friend Shared Function AddOrderStatus(ByVal typConnection As clsConnectionVars, ByVal eStatus As eCustOrdPhysicalStatus) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CUSTOMER_ORDER_PHYSICAL_STATUS', @Code, @Code, @Status)", New Hashtable From {{"@Code", eStatus.ToString()}, {"@Status", CInt(eStatus)}}))
         Return typConnection.dbcConnector.Identity
     End Function
 
     ''' <summary>A stock row of product 31 of principal 3 in warehouse 4; returns its ID.</summary>
-    Private Shared Function AddStockRow(ByVal typConnection As clsConnectionVars) As Long
+    Friend Shared Function AddStockRow(ByVal typConnection As clsConnectionVars) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (3, 31, 4, 500)"))
         Return typConnection.dbcConnector.Identity
     End Function
 
     ''' <summary>The carton (a UOM parameter) of product 31, 12 stock units; returns its ProdAltUOM ID.</summary>
-    Private Shared Function AddCartonUOM(ByVal typConnection As clsConnectionVars) As Long
+    Friend Shared Function AddCartonUOM(ByVal typConnection As clsConnectionVars) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('UOM', 'CTN', 'Carton')"))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [Description], [ConversionQty]) VALUES (31, @UOMID, 'Carton', 12)", New Hashtable From {{"@UOMID", typConnection.dbcConnector.Identity}}))
         Return typConnection.dbcConnector.Identity
     End Function
 
     ''' <summary>A new order of principal 3 for customer 12 from warehouse 4 with one line of product 31: 5 cartons of 12.</summary>
-    Private Shared Function NewCustomerOrder(ByVal lStatusID As Long, ByVal lCartonID As Long) As cls_CustomerOrder
+    Friend Shared Function NewCustomerOrder(ByVal lStatusID As Long, ByVal lCartonID As Long) As cls_CustomerOrder
         Dim typOrder As New cls_CustomerOrder With {.OrderDate = New Date(2026, 7, 1), .PrincipalID = 3, .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4, .OperationalStatusID = lStatusID,
                                                     .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
         typOrder.CustomerOrderLines.Add(New cls_CustomerOrderLine With {.LineNumber = "1", .ProductID = 31, .QtyOrdered = 5, .ProductUOMID = lCartonID})

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The types of the columns that the stand-in gives back where SQL Server types an expression (a function's
-''' RETURNS type, ISNULL's first argument's), and the values of decimals (columns and CASTs), through the calls that read them.
+''' RETURNS type, ISNULL's first argument's), the values of decimals (columns and CASTs), and one type for all rows of an expression's column, through the calls that read them.
 ''' </summary>
 Public Class StandInResultTypeTests
 
@@ -96,6 +96,29 @@ Public Class StandInResultTypeTests
         Assert.Equal("2.500 Kg", dtvLines(0)("TargetAmount").ToString())
         Assert.Equal("1.235 Kg", dtvLines(1)("TargetAmount").ToString())
         Assert.Equal(1.235D, clsBatchCardLine.Populate_FML_BatchCardLine(dtvLines, typConnection, 1).TargetAmount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OrderLinesShowTheStockOnHandOfEachInItsUnit()
+        ' ISNULL((SELECT SUM(SOHQty) ...), 0) AS StockSOHQty: 0 on the first line (no stock) and 30 on the second; the
+        ' column holds the second's 30 / 12 = 2.5 cartons (SQLite typed it by the first row's 0, a whole number: 2).
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        CustomerOrderTests.AddOrderNumbering(typConnection)
+        CustomerOrderTests.AddStockRow(typConnection)
+        Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (3, 32, 4, 30)"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [Description], [ConversionQty]) SELECT 32, [UOMID], 'Carton', 12 FROM [ProdAltUOM] WHERE [ID] = @ID", New Hashtable From {{"@ID", lCartonID}}))
+        Dim lCarton32ID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code]) VALUES (4, 'A-01')"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (3, 32, 4, @BinID, 30)", New Hashtable From {{"@BinID", typConnection.dbcConnector.Identity}}))
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), lCartonID)
+        typOrder.CustomerOrderLines.Add(New cls_CustomerOrderLine With {.LineNumber = "2", .ProductID = 32, .QtyOrdered = 1, .ProductUOMID = lCarton32ID})
+        Assert.NotEqual("", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+
+        Dim dtLines As DataTable = clsCustomerOrderLine.GetCustomerLines(typOrder, typConnection).Tables(0)
+
+        Assert.Equal({0D, 2.5D}, dtLines.Rows.Cast(Of DataRow).OrderBy(Function(r) CLng(r("ProductID"))).Select(Function(r) CDec(r("StockSOHQty"))).ToArray())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
