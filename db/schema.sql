@@ -9073,22 +9073,6 @@ CREATE TABLE [WMS_ServiceChargeLine] (
     [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
 )
 GO
-CREATE TABLE [WMS_ServiceCredit] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [StatusID] INT NOT NULL DEFAULT 0,
-    [InvoiceID] INT NOT NULL DEFAULT 0
-)
-GO
-CREATE TABLE [WMS_ServiceCreditLine] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ServiceCreditID] INT NOT NULL DEFAULT 0,
-    [ChargeTypeID] INT NOT NULL DEFAULT 0,
-    [ChargeZoneID] INT NOT NULL DEFAULT 0,
-    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [Notes] NVARCHAR(MAX) NULL
-)
-GO
 -- A principal's charging units for customer and stock orders, by warehouse and product group (0 for any).
 CREATE TABLE [WMS_PrincipalDefault] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
@@ -9745,42 +9729,6 @@ CREATE TABLE [FMS_PreInvoiceSubLines] (
     [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [DocumentLineID] INT NOT NULL DEFAULT 0
-)
-GO
--- Service charges a warehouse raises on a debtor, with their charge lines, that invoice runs take onto pre-invoices
-CREATE TABLE [WMS_ServiceCharge] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ServiceChargeNo] NVARCHAR(20) NOT NULL DEFAULT '',
-    [PrincipalID] INT NOT NULL DEFAULT 0,
-    [DebtorID] INT NOT NULL DEFAULT 0,
-    [WarehouseID] INT NOT NULL DEFAULT 0,
-    [ChargeDate] DATETIME NULL,
-    [CustomerReference] NVARCHAR(50) NOT NULL DEFAULT '',
-    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
-    [Tax] FLOAT NOT NULL DEFAULT 0,
-    [ChargeTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
-    [Notes] NVARCHAR(MAX) NOT NULL DEFAULT '',
-    [StatusID] INT NOT NULL DEFAULT 0,
-    [LastUpdated] DATETIME NULL,
-    [InvoiceID] INT NOT NULL DEFAULT 0,
-    [Generated] INT NOT NULL DEFAULT 0,
-    [ReceiverID] INT NOT NULL DEFAULT 0
-)
-GO
-CREATE TABLE [WMS_ServiceChargeLine] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ChargeTypeID] INT NOT NULL DEFAULT 0,
-    [ProductGroupID] INT NOT NULL DEFAULT 0,
-    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
-    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
-    [UOMID] INT NOT NULL DEFAULT 0,
-    [TaxID] INT NOT NULL DEFAULT 0,
-    [LineTotal] FLOAT NOT NULL DEFAULT 0,
-    [Tax] FLOAT NOT NULL DEFAULT 0,
-    [ServiceChargeID] INT NOT NULL DEFAULT 0,
-    [ChargeZoneID] INT NOT NULL DEFAULT 0,
-    [Notes] NVARCHAR(MAX) NULL,
-    [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Service credits a warehouse gives a debtor against its charges, with their lines, that invoice runs take onto pre-invoices
@@ -14378,22 +14326,6 @@ INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWid
     ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
     ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
 GO
--- Changes to watched records waiting for their actions (clsTriggerQueue): the record's reference type and ID, the
--- field with its old and new value; each action done is kept in the per-type table (TriggerQueue_ManifestLine, ...).
-CREATE TABLE [TriggerQueue] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
-    [ReferenceID] INT NOT NULL DEFAULT 0,
-    [FieldName] NVARCHAR(255) NULL,
-    [OldValue] NVARCHAR(MAX) NULL,
-    [NewValue] NVARCHAR(MAX) NULL,
-    [NumField1] INT NOT NULL DEFAULT 0,
-    [NumField2] INT NOT NULL DEFAULT 0,
-    [NumField3] INT NOT NULL DEFAULT 0,
-    [LogDateTime] DATETIME NULL,
-    [UserID] INT NOT NULL DEFAULT 0
-)
-GO
 -- Package labels printed on a production line and imported against their batch card (clsPackageDetailImport:
 -- DocumentType 1 a batch card, ImportStatus 1 imported and waiting, 0 undone).
 CREATE TABLE [WMS_PackageDetailImport] (
@@ -14418,59 +14350,6 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'BATCH_CARD', 'Batch cards')
 GO
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'AUTO_IMPORT_WORKCENTRE', 'The work centre whose package labels are imported')
-GO
--- Service charges raised against a principal's customer (clsServiceCharge, numbered by SERVICE_CHARGE or
--- IMS_SERVICE_CHARGE) and their lines (clsServiceChargeLine).
-CREATE TABLE [WMS_ServiceCharge] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ServiceChargeNo] NVARCHAR(20) NULL,
-    [PrincipalID] INT NOT NULL DEFAULT 0,
-    [DebtorID] INT NOT NULL DEFAULT 0,
-    [WarehouseID] INT NOT NULL DEFAULT 0,
-    [ChargeDate] DATETIME NULL,
-    [CustomerReference] NVARCHAR(50) NULL,
-    [ChargeTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
-    [Tax] FLOAT NOT NULL DEFAULT 0,
-    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
-    [Notes] NVARCHAR(MAX) NULL,
-    [StatusID] INT NOT NULL DEFAULT 0,
-    [LastUpdated] DATETIME NULL,
-    [InvoiceID] INT NOT NULL DEFAULT 0,
-    [Generated] INT NOT NULL DEFAULT 0,
-    [ReceiverID] INT NOT NULL DEFAULT 0
-)
-GO
-CREATE TABLE [WMS_ServiceChargeLine] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [ServiceChargeID] INT NOT NULL DEFAULT 0,
-    [ChargeTypeID] INT NOT NULL DEFAULT 0,
-    [ProductGroupID] INT NOT NULL DEFAULT 0,
-    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
-    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
-    [UOMID] INT NOT NULL DEFAULT 0,
-    [TaxID] INT NOT NULL DEFAULT 0,
-    [LineTotal] FLOAT NOT NULL DEFAULT 0,
-    [Tax] FLOAT NOT NULL DEFAULT 0,
-    [ChargeZoneID] INT NOT NULL DEFAULT 0,
-    [Notes] NVARCHAR(MAX) NULL,
-    [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
-)
-GO
--- A principal's charging units by warehouse and product group (clsPrincipalDefault; 0 stands for any), and the
--- consignment defaults of a sender, receiver and customer (clsSenderReceiverDefault; 0 stands for any).
-CREATE TABLE [WMS_PrincipalDefault] (
-    [ID] INT IDENTITY(1,1) PRIMARY KEY,
-    [PrincipalID] INT NOT NULL DEFAULT 0,
-    [WarehouseID] INT NOT NULL DEFAULT 0,
-    [ProductGroupID] INT NOT NULL DEFAULT 0,
-    [CustOrderChargingUOM] INT NOT NULL DEFAULT 0,
-    [StockOrderChargingUOM] INT NOT NULL DEFAULT 0,
-    [CreatedByID] INT NOT NULL DEFAULT 0,
-    [UpdatedByID] INT NOT NULL DEFAULT 0,
-    [DateCreated] DATETIME NULL,
-    [DateUpdated] DATETIME NULL,
-    [Active] INT NOT NULL DEFAULT 1
-)
 GO
 CREATE TABLE [SenderReceiverDefault] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
