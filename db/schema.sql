@@ -6849,8 +6849,7 @@ CREATE TABLE [TriggerQueue_ManifestLine] (
     [TriggerActionEnum] INT NOT NULL DEFAULT 0,
     [CompletedFlag] INT NOT NULL DEFAULT 0,
     [CompletedDateTime] DATETIME NULL,
-    [ConsolidationGUID] NVARCHAR(255) NULL,
-    [TriggerActionEnum] INT NOT NULL DEFAULT 0
+    [ConsolidationGUID] NVARCHAR(255) NULL
 )
 GO
 CREATE TABLE [TriggerQueue_ManifestLines_Consolidated] (
