@@ -122,4 +122,23 @@ Public Class StandInResultTypeTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AllocatedBatchShowsTheShareOfItsShelfLifeLeftAtDespatch()
+        ' DATEDIFF(dd, despatch, UseByDate) / CAST(dbo.GetProductShelfLifeDays(...) AS DECIMAL(18,6)): 30 days left of a
+        ' 120-day life is 25 percent (SQLite kept 120 a whole number and divided 30 by it as one: 0).
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDaysID As Long = TestDatabase.AddParam(typConnection, "INTERVAL", "DAYS", 1)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [ShelfLifeInterval], [ShelfLifeIntervalID]) VALUES ('MILK', 120, @DaysID)", New Hashtable From {{"@DaysID", lDaysID}}))
+        Dim lProductID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [UseByDate], [SOHQty]) VALUES (1, @ProductID, 1, 'B1', @UseBy, 10)", New Hashtable From {{"@ProductID", lProductID}, {"@UseBy", #2026-07-31#}}))
+        Dim lBinID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [QtyOrdered]) VALUES (1, @ProductID, 2)", New Hashtable From {{"@ProductID", lProductID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrderBatchDetail] ([SalesOrderID], [SalesOrderLineID], [ProductID], [ProdWHBatchBinID], [QtyOrdered]) VALUES (1, @LineID, @ProductID, @BinID, 2)", New Hashtable From {{"@LineID", typConnection.dbcConnector.Identity}, {"@ProductID", lProductID}, {"@BinID", lBinID}}))
+
+        Dim dtDetails As DataTable = clsSalesOrderBatchDetail.GetSalesOrderBatchDetails(New cls_SalesOrder With {.ID = 1, .DespatchDate = #2026-07-01#}, typConnection, True).Tables(0)
+
+        Assert.Equal(25, CInt(dtDetails.Rows(0)("ShelfLifeRemainingPerc")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
