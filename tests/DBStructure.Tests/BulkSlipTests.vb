@@ -1,4 +1,4 @@
-''' <summary>Bulk pick slips of sales and customer orders, the orders short of stock for one, and the orders another user is putting on one, on the stand-in database.</summary>
+''' <summary>Bulk pick slips of sales and customer orders, the orders short of stock for one, and the orders another user holds (named, and left out when the user agrees), on the stand-in database.</summary>
 Public Class BulkSlipTests
 
     ''' <summary>Runs SQL with parameters and returns the new row's ID.</summary>
@@ -107,6 +107,31 @@ Public Class BulkSlipTests
         Assert.Contains("Anna", sLockedOrders)
         Assert.DoesNotContain("CO000001", sLockedOrders)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SalesOrdersLockedByAnotherUserAreTakenOffTheSlipWhenTheUserAgrees()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'SALES_ORDER', 'Sales order', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.SalesOrder)}})
+        Dim lAnnaID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')", New Hashtable)
+        Dim lstOrderIDs As New List(Of Long)
+        For Each sOrderNo In {"SO0001", "SO0002"}
+            lstOrderIDs.Add(Insert(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo]) VALUES (@OrderNo, '00')", New Hashtable From {{"@OrderNo", sOrderNo}}))
+        Next
+        ' Anna has the second order open.
+        typConnection.chlHandler.UserID = CInt(lAnnaID)
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, lstOrderIDs(1), typConnection))
+        typConnection.chlHandler.UserID = CInt(Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ben', 'Ben')", New Hashtable))
+        Dim lstSlipOrders As New List(Of Long)(lstOrderIDs)
+
+        ' Asked whether to leave the locked orders out, the user answers Yes (the question's default).
+        Assert.True(clsSalesOrderBulkSlip.CheckBulkSlipOrders(lstSlipOrders, typConnection))
+
+        Assert.Equal({lstOrderIDs(0)}, lstSlipOrders.ToArray())
+        ' The question, naming the order and its holder, is all the handler kept.
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory().Trim()
+        Assert.Single(sHistory.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.EndsWith("clsSalesOrderBulkSlip_1: stdLockedBy: SO0002-00, Anna", sHistory)
     End Sub
 
 End Class
