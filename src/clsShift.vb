@@ -908,10 +908,11 @@ Public Class clsShift
             If DoesShiftRunOnDayOfWeek(typShift, dtOnDateTime, typConnection, True) Then
                 If typShift.RunsOverMidnight Then
                     ' An over-midnight shift covers two stretches of the clock. A time matches if
-                    ' it is at or after the start, or at or before the end: for 22:00 to 06:00,
-                    ' both 23:30 and 05:00 match. Both bounds are inclusive.
-                    If dtOnDateTime.TimeOfDay <= typShift.EndTime.TimeOfDay Or
-                        dtOnDateTime.TimeOfDay >= typShift.StartTime.TimeOfDay Then
+                    ' it is at or after the start on a day the shift starts, or at or before the end
+                    ' on the day after one: for 22:00 to 06:00, both 23:30 and 05:00 match. Both
+                    ' bounds are inclusive.
+                    If (dtOnDateTime.TimeOfDay <= typShift.EndTime.TimeOfDay And DoesShiftRunOnDayOfWeek(typShift, dtOnDateTime.AddDays(-1), typConnection)) Or
+                        (dtOnDateTime.TimeOfDay >= typShift.StartTime.TimeOfDay And DoesShiftRunOnDayOfWeek(typShift, dtOnDateTime, typConnection)) Then
                         bResult = True
                     End If
                 Else

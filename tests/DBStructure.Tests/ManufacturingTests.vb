@@ -32,6 +32,9 @@ Public Class ManufacturingTests
         ' No shift runs on Sunday morning, nor on Saturday night.
         Assert.Equal(0L, clsShift.GetShiftFromDateTime(#1/10/2027 10:00:00 AM#, typConnection).ID)
         Assert.Equal(0L, clsShift.GetShiftFromDateTime(#1/9/2027 11:00:00 PM#, typConnection).ID)
+        ' The night shift runs on Monday 23:30 and Saturday 03:00, not on Saturday 23:00 nor Monday 03:00 (no Sunday night).
+        Dim typNightShift As cls_Shift = clsShift.GetShift(lNightID, typConnection)
+        Assert.Equal({True, True, False, False}, {#1/4/2027 11:30:00 PM#, #1/9/2027 3:00:00 AM#, #1/9/2027 11:00:00 PM#, #1/4/2027 3:00:00 AM#}.Select(Function(dt) clsShift.DoesShiftRunAtThisTime(typNightShift, dt, typConnection)).ToArray)
         Assert.True(clsShift.IsExist_Shift("DAY", lNightID, typConnection))
         Assert.False(clsShift.IsExist_Shift("DAY", lDayID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -190,6 +193,33 @@ Public Class ManufacturingTests
         Assert.Equal(lNewBOMID, typCopy.BOMID)
         Assert.Equal({"Cut the legs", "Fix the top"}, typCopy.OperationLines.Select(Function(o) o.OperationDesc).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RoutingDefaultMovesOnlyBetweenActiveRoutings()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = SeedProduct(typConnection, "TABLE")
+        Dim typBOM As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        Dim arrRoutings(1) As cls_MFG_RoutingDetail
+        For i As Integer = 0 To 1
+            arrRoutings(i) = New cls_MFG_RoutingDetail With {.BOMID = typBOM.ID, .BatchSize = 1, .BudgetHours = 3 + i, .Notes = {"By hand", "On the line"}(i)}
+            arrRoutings(i).OperationLines = {New cls_MFG_RoutingOperation With {.OperationNo = 10, .OperationDesc = "Assemble", .FabricationHours = 1}}
+            Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(arrRoutings(i), typConnection))
+        Next
+
+        Assert.True(clsRoutingDetail.MakeRoutingDefault(arrRoutings(1).ID, typBOM.ID, typConnection))
+
+        Assert.Equal("On the line", clsRoutingDetail.GetMFG_RoutingDetailDefault(typConnection, typBOM.ID).Notes)
+        ' The default is not switched off while another routing is active; the other one is.
+        Assert.False(clsRoutingDetail.SetRoutingActiveFlag(arrRoutings(1).ID, typBOM.ID, 1, False, typConnection))
+        Assert.EndsWith("clsRoutingDetail_2", typConnection.chlHandler.GetMessageHistory().Trim)
+        Assert.True(clsRoutingDetail.SetRoutingActiveFlag(arrRoutings(0).ID, typBOM.ID, 0, False, typConnection))
+        ' An inactive routing cannot become the default.
+        Assert.False(clsRoutingDetail.MakeRoutingDefault(arrRoutings(0).ID, typBOM.ID, typConnection))
+        Assert.EndsWith("clsRoutingDetail_3", typConnection.chlHandler.GetMessageHistory().Trim)
+        Assert.Equal("On the line", clsRoutingDetail.GetMFG_RoutingDetailDefault(typConnection, typBOM.ID).Notes)
     End Sub
 
     <Fact>
