@@ -164,6 +164,22 @@ Public Class MasterBatchTests
     End Sub
 
     <Fact>
+    Public Sub DeletedMasterBatchTakesItsSchedulesAndCardsWithIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typMaster As cls_FML_MasterBatch = ScheduledMasterBatch(typConnection)
+
+        Assert.True(clsMasterBatch.DeleteMasterBatch(typMaster.ID, typMaster.StatusID, False, typConnection))
+
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.Equal(0, dbc.GetDataSet("SELECT [ID] FROM [FML_MasterBatch] WHERE [ID] = " & typMaster.ID).Tables(0).Rows.Count)
+        Assert.Equal(0, dbc.GetDataSet("SELECT [ID] FROM [FML_BatchCardPlan]").Tables(0).Rows.Count)
+        ' Its cards go with it, and the resin they held is free again.
+        Assert.Equal(0, dbc.GetDataSet("SELECT [ID] FROM [FML_BatchCard]").Tables(0).Rows.Count)
+        Assert.Equal(0D, CDec(dbc.GetDataSet("SELECT SUM([MFGCommittedQty]) FROM [WMS_ProdWH]").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub MasterBatchSchedulesAreListedInTheirGrid()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typMaster As cls_FML_MasterBatch = ScheduledMasterBatch(typConnection)
