@@ -247,4 +247,26 @@ Public Class ServicesJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ACreditorsNumberForAMailingIsItsChosenTypeOrElseItsDefault()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPhoneID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "PHONE", 0, 0)
+        Dim lAccountsID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "ACCOUNTS", 0, 0)
+        Dim lFaxID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "FAX", 0, 1)
+        Dim lRemittanceID As Long = TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "REMITTANCE", 4)
+        TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "PURCHASE_ORDER", 5)
+        For Each typPhone In {New cls_Telephone With {.TelephoneTypeID = lPhoneID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0001", .IsDefault = 1},
+                              New cls_Telephone With {.TelephoneTypeID = lAccountsID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0002"},
+                              New cls_Telephone With {.TelephoneTypeID = lFaxID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0009", .IsDefault = 1}}
+            Assert.True(typConnection.dbcConnector.ExecSQL(clsTelephone.GetSQL_SaveTelephone(typPhone, typConnection)))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [CreditorCommsDetails] ([CreditorID], [ExportMailingTypeID], [TelephoneTypeID]) VALUES (5, @MailingID, @TypeID)",
+                                                       New Hashtable From {{"@MailingID", lRemittanceID}, {"@TypeID", lAccountsID}}))
+
+        Assert.Equal("02 9000 0002", clsTelephone.GetDefaultTelephoneFax(ReferenceType.CREDITOR, 5, 4, False, typConnection).TelephoneNo)
+        Assert.Equal("02 9000 0001", clsTelephone.GetDefaultTelephoneFax(ReferenceType.CREDITOR, 5, 5, False, typConnection).TelephoneNo)
+        Assert.Equal("02 9000 0009", clsTelephone.GetDefaultTelephoneFax(ReferenceType.CREDITOR, 5, 4, True, typConnection).TelephoneNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
