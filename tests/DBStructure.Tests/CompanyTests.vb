@@ -118,4 +118,36 @@ Public Class CompanyTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory() & typChildConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AChildsCostCentreIsMappedToTheParentsAndNoLongerAwaitsApproval()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sChildDatabase As String = TestDatabase.CreateDatabase()
+        Dim typChildConnection As clsConnectionVars = TestDatabase.Connect(sChildDatabase)
+        Dim sPassword As String = "secret"
+        Dim objCrypto As New CommonLibrary.Encryption("CommonLibrary.Encryption")
+        objCrypto.Encrypt(sPassword)
+        Dim typChild As New cls_CompanyChild With {.ID = 1, .CompanyCode = "BNE", .IPAddress = "localhost", .DatabaseName = sChildDatabase, .UserName = "sa", .Password = sPassword}
+        Assert.True(typChildConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_CostCentre] ([Code], [Description], [RequiresApproval]) VALUES ('BNE-SALES', 'Sales', 1)"))
+        Dim lChildCostCentreID As Long = typChildConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_CostCentre] ([Code], [Description]) VALUES ('SALES', 'Group sales')"))
+        Dim lCostCentreID As Long = typConnection.dbcConnector.Identity
+
+        ' The child sends its cost centre to the parent's database, twice (the second time renamed).
+        Dim typFromChild As New cls_ChildCostCentreMapping With {.CompanyChildID = 1, .ChildCostCentreID = lChildCostCentreID, .ChildCostCentreCode = "BNE-SALES", .ChildCostCentreDesc = "Sales"}
+        Assert.True(clsChildCostCentreMapping.SaveChildCostCentreMappingFromChild(typFromChild, typConnection.dbcConnector, typChildConnection))
+        typFromChild.ChildCostCentreDesc = "Brisbane sales"
+        Assert.True(clsChildCostCentreMapping.SaveChildCostCentreMappingFromChild(typFromChild, typConnection.dbcConnector, typChildConnection))
+
+        ' The parent maps it to its own cost centre.
+        Dim typMapping As cls_ChildCostCentreMapping = clsChildCostCentreMapping.GetChildCostCentreMapping(" WHERE [CompanyChildID] = 1", typConnection)
+        Assert.Equal("Brisbane sales", typMapping.ChildCostCentreDesc)
+        typMapping.CostCentreID = lCostCentreID
+        Assert.True(clsChildCostCentreMapping.SaveChildCostCentreMapping(typChild, New List(Of cls_ChildCostCentreMapping) From {typMapping}, typConnection))
+
+        Assert.Equal(lCostCentreID, clsChildCostCentreMapping.GetChildCostCentreMapping(" WHERE [CompanyChildID] = 1", typConnection).CostCentreID)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [ChildCostCentreMapping]").Rows.Count)
+        Assert.Equal(0, CInt(typChildConnection.dbcConnector.GetDataSet("SELECT [RequiresApproval] FROM [FMS_GL_CostCentre] WHERE [ID] = @ID", New Hashtable From {{"@ID", lChildCostCentreID}}).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory() & typChildConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
