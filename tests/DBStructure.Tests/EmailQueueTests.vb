@@ -136,4 +136,31 @@ Public Class EmailQueueTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ACancelledMailResentIsQueuedAgainForItsAddresses()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        PrepareQueue(typConnection)
+        Dim lCompleteID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "COMPLETE", EnumEmailLogStatus.Complete)
+        Dim lInProgressID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "IN_PROGRESS", EnumEmailLogStatus.InProgress)
+        AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "CANCEL", EnumEmailLogDetailStatus.Cancel)
+        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
+        Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42"))
+        Dim lLineID As Long = CLng(db.GetDataSet("SELECT [ID] FROM [EmailLogLines]").Tables(0).Rows(0)(0))
+        Assert.True(db.ExecSQL("INSERT INTO [EmailLogLineAddress] ([EmailAddress], [EmailLogLineID], [StatusID]) VALUES ('accounts@acme.test', @ID, 0)", New Hashtable From {{"@ID", lLineID}}))
+        Dim objLog As New clsEmailLog(typConnection)
+        Dim fnHeaderStatus = Function() CLng(db.GetDataSet("SELECT [StatusID] FROM [EmailLogHeader]").Tables(0).Rows(0)(0))
+        Assert.True(objLog.CancelEmail(lLineID))
+        Assert.Equal(lCompleteID, fnHeaderStatus())
+
+        Assert.True(objLog.ResendEmail(lLineID))
+        Dim drResent As DataRow = db.GetDataSet("SELECT [ID], [RefNo], [StatusID] FROM [EmailLogLines] WHERE [ID] <> @ID", New Hashtable From {{"@ID", lLineID}}).Tables(0).Rows(0)
+        Assert.Equal("INV-42", drResent("RefNo").ToString)
+        Assert.Equal(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID), drResent("StatusID").ToString)
+        Assert.Equal("accounts@acme.test", db.GetDataSet("SELECT [EmailAddress] FROM [EmailLogLineAddress] WHERE [EmailLogLineID] = @ID", New Hashtable From {{"@ID", drResent("ID")}}).Tables(0).Rows(0)(0).ToString)
+        Assert.Equal(lInProgressID, fnHeaderStatus())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
