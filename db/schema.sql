@@ -6150,7 +6150,20 @@ CREATE TABLE [TMS_ConsignmentTemplateLine] (
     [DG_UOMID] INT NOT NULL DEFAULT 0,
     [FreightTypeID] INT NOT NULL DEFAULT 0,
     [DGFreightFlag] INT NOT NULL DEFAULT 0,
-    [UOMID] INT NOT NULL DEFAULT 0
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [CubicWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CommodityDetailDesc] NVARCHAR(MAX) NULL,
+    [CalcDescription] NVARCHAR(MAX) NULL,
+    [PricedOK] INT NOT NULL DEFAULT 0,
+    [ConsignmentChildID] INT NOT NULL DEFAULT 0,
+    [StartAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EndAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Density] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [ManualPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UseManualPrice] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [TMS_ConsignmentTemplateExtraCharges] (
@@ -6170,7 +6183,8 @@ CREATE TABLE [TMS_ConsignmentTemplateExtraCharges] (
     [GLAccountID] INT NOT NULL DEFAULT 0,
     [AutoPopulated] INT NOT NULL DEFAULT 0,
     [AutoPopulatedByContext] INT NOT NULL DEFAULT 0,
-    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0
+    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0,
+    [ConsignmentContainerID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Containers and where each one is.

@@ -292,7 +292,7 @@ Public Class clsConsignmentTemplate
                     typTMS_Consignment.AutoCreate_EndDate = .Item("AutoCreate_EndDate")
                 End If
 
-                typTMS_Consignment.AutoCreate_StartDate = .Item("AutoCreate_StartDate")
+                If IsDBNull(.Item("AutoCreate_StartDate")) = False Then typTMS_Consignment.AutoCreate_StartDate = .Item("AutoCreate_StartDate")
 
                 typTMS_Consignment.Code = .Item("Code")
                 typTMS_Consignment.Description = .Item("Description")

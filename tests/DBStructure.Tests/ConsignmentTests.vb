@@ -337,4 +337,29 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TemplateMakesTheDaysConsignmentWithItsLines()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CONSIGNMENT', 'Consignment', 'TMS_Consignment', 'Consignment_Number', 'CN', '', 6, 1)"))
+        ' A template saved as its screen saves it: the header, then its lines for the new template (@ConsignmentID).
+        Dim typTemplate As New cls_TMS_ConsignmentTemplate With {.Code = "WEEKLY", .Description = "Weekly delivery", .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .Instructions = "Leave at dock 3"}
+        Assert.True(dbc.ExecSQL(clsConsignmentTemplate.GetSQL_Insert_TMS_Consignment(typTemplate, typConnection)))
+        typTemplate.ID = dbc.Identity
+        typTemplate.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}
+        Assert.True(dbc.ExecSQL(clsConsignmentTemplateLine.SaveConsignmentLines(typTemplate, typConnection), New Hashtable From {{"@ConsignmentID", typTemplate.ID}}))
+        Assert.True(clsConsignmentTemplate.IsExist_ConsignmentTemplate("WEEKLY", typConnection))
+        Assert.False(clsConsignmentTemplate.IsExist_ConsignmentTemplate("WEEKLY", typConnection, typTemplate.ID))
+
+        Assert.Equal(1L, clsConsignmentTemplate.CreateConsignment(New List(Of Long) From {typTemplate.ID}, #3/16/2026#, typConnection))
+
+        Dim lConsignmentID As Long = clsConsignment.FindFirstConsignment("CN000001", typConnection)
+        Dim typMade As cls_TMS_Consignment = clsConsignment.GetConsignment(lConsignmentID, typConnection)
+        Assert.Equal(#3/16/2026#, typMade.Consignment_Date)
+        Assert.Equal("Bolt Traders", typMade.ReceiverName)
+        Assert.Equal("Leave at dock 3", typMade.Instructions)
+        Assert.Equal(120.5D, Assert.Single(clsConsignmentLine.GetConsignmentLines(lConsignmentID, typConnection)).Weight)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
