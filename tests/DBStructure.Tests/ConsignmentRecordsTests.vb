@@ -1,4 +1,4 @@
-''' <summary>Records kept about consignments, manifest lines and vehicles: the change log with the debtor's reason codes, the reasons a line was not delivered, and a vehicle's items for attention, on the stand-in database.</summary>
+''' <summary>Records kept about consignments, manifest lines and vehicles: the change log with the debtor's reason codes, the reasons a line was not delivered, a failed delivery's reattempt, and a vehicle's items for attention, on the stand-in database.</summary>
 Public Class ConsignmentRecordsTests
 
     ''' <summary>A parameter row with its text and number fields; returns its ID.</summary>
@@ -73,6 +73,24 @@ Public Class ConsignmentRecordsTests
         Assert.Equal(41L, typItem.JobID)
         Assert.Equal(lRepairedID, typItem.StatusID)
         Assert.Equal(#3/5/2026#, typItem.CompletedDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FailedDeliveryKeepsItsReattemptAndCharge()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lClosedID As Long = AddRule(typConnection, "PDA_NOT_DELIVERED_REASON", "CLOSED")
+        Dim typReattempt As New cls_TMS_CNReattempts With {.ConsignmentID = 21, .ReattemptOption = eCNReattemptOption.Reattempt_NoFutileCharge, .ReattemptDate = "2026-03-11", .ReasonID = lClosedID, .ChargeAmount = 0}
+
+        Assert.True(clsCNReattempts.InsertTMS_CNReattempts(typReattempt, typConnection))
+
+        Dim typRead As cls_TMS_CNReattempts = clsCNReattempts.GetTMS_CNReattempts(" WHERE [ConsignmentID] = 21", typConnection)
+        Assert.Equal(eCNReattemptOption.Reattempt_NoFutileCharge, typRead.ReattemptOption)
+        Assert.Equal(lClosedID, typRead.ReasonID)
+        ' Charged after all: the reattempt is kept with its charge.
+        typRead.ChargeAmount = 45
+        Assert.True(clsCNReattempts.UpdateTMS_CNReattempts(typRead, typConnection))
+        Assert.Equal(45.0, clsCNReattempts.GetTMS_CNReattempts(typRead.ID, typConnection).ChargeAmount)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
