@@ -1,4 +1,4 @@
-''' <summary>Records kept about consignments, manifest lines and vehicles: the change log with the debtor's reason codes, the reasons a line was not delivered, a failed delivery's reattempt, and a vehicle's items for attention, on the stand-in database.</summary>
+''' <summary>Records kept about consignments, manifest lines and vehicles: the change log with the debtor's reason codes, the reasons a line was not delivered, a failed delivery's reattempt, the consignment fields a web user sees, and a vehicle's items for attention, on the stand-in database.</summary>
 Public Class ConsignmentRecordsTests
 
     ''' <summary>A parameter row with its text and number fields; returns its ID.</summary>
@@ -91,6 +91,24 @@ Public Class ConsignmentRecordsTests
         typRead.ChargeAmount = 45
         Assert.True(clsCNReattempts.UpdateTMS_CNReattempts(typRead, typConnection))
         Assert.Equal(45.0, clsCNReattempts.GetTMS_CNReattempts(typRead.ID, typConnection).ChargeAmount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub WebUsersConsignmentFieldsAreKeptAndCleared()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each lFieldID As Long In {3, 8}
+            Assert.True(clsWebConsignmentField.InsertWebConsignmentField(New cls_WebConsignmentField With {.WebUserID = 15, .ConsignmentFieldID = lFieldID}, typConnection))
+        Next
+        Assert.True(clsWebConsignmentField.InsertWebConsignmentField(New cls_WebConsignmentField With {.WebUserID = 16, .ConsignmentFieldID = 3}, typConnection))
+
+        Assert.Equal({3L, 8L}, clsWebConsignmentField.GetWebConsignmentFields(15, typConnection).Select(Function(f) f.ConsignmentFieldID).OrderBy(Function(l) l).ToArray())
+        Dim typField As cls_WebConsignmentField = clsWebConsignmentField.GetWebConsignmentField(" WHERE [WebUserID] = 16", typConnection)
+        Assert.Equal(typField.ID, clsWebConsignmentField.GetWebConsignmentField(typField.ID, typConnection).ID)
+        ' Cleared for one user, the other's stay.
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsWebConsignmentField.GetSQL_Delete_WebConsignmentField(15L, typConnection)))
+        Assert.Empty(clsWebConsignmentField.GetWebConsignmentFields(15, typConnection))
+        Assert.Single(clsWebConsignmentField.GetWebConsignmentFields(16, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
