@@ -199,6 +199,28 @@ Public Class LedgerTests
     End Sub
 
     <Fact>
+    Public Sub PeriodFindsThePeriodBeforeItTheSameMonthLastYearAndLastYearsFinalPeriod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        ' Periods March and December of 2025, February and March of 2026.
+        For Each iYear As Integer In {2025, 2026}
+            Assert.True(clsGL_Year.InsertFMS_GL_Year(New cls_FMS_GL_Year With {.Name = CStr(iYear), .StartDate = New Date(iYear, 1, 1), .EndDate = New Date(iYear, 12, 31), .NoOfPeriods = 12, .StatusID = lOpenID}, typConnection))
+            Dim lYearID As Long = typConnection.dbcConnector.Identity()
+            For Each iMonth As Integer In If(iYear = 2025, {3, 12}, {2, 3})
+                Dim dteStart As New Date(iYear, iMonth, 1)
+                Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(New cls_FMS_GL_Calendar With {.YearID = lYearID, .GLPeriod = dteStart.ToString("yyyyMM"), .PeriodStartDate = dteStart, .PeriodEndDate = dteStart.AddMonths(1).AddDays(-1),
+                    .PeriodName = dteStart.ToString("MMMM yyyy"), .PeriodShortName = dteStart.ToString("MMM"), .PeriodStatusID = lOpenID}, typConnection))
+            Next
+        Next
+        Dim typMarch As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(" WHERE [GLPeriod] = '202603'", typConnection)
+
+        Assert.Equal("202602", clsGL_CalendarFunction.GetPreviousPeriod(typMarch, typConnection).GLPeriod)
+        Assert.Equal("202503", clsGL_CalendarFunction.GetLastYearPeriod(typMarch, typConnection).GLPeriod)
+        Assert.Equal("202512", clsGL_CalendarFunction.GetLastEOYPeriod(typMarch, typConnection).GLPeriod)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AccountBalanceAtADateCountsThePostedJournalsUpToThatDay()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID As Long
