@@ -78,6 +78,25 @@ Public Class LedgerTests
     End Sub
 
     <Fact>
+    Public Sub EnteredJournalIsApprovedByItsReviewerOnlyFromTheStatusItHas()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID As Long
+        Dim typJournal As cls_FMS_JournalHeader = SaveAccrual(typConnection, lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID)
+        Dim lApprovedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "APPROVED", eJournalReviewProcessStatus.Approved)
+        Dim lEnteredID As Long = clsJournalHeader.GetFMS_JournalHeader(typJournal.ID, typConnection).ReviewProcessStatusID
+
+        ' Asked to approve it from posted, a status it doesn't have, nothing changes.
+        Assert.True(clsJournalFunction.ApproveJournal(typJournal.ID, lPostedID, typConnection))
+        Assert.Equal(lEnteredID, clsJournalHeader.GetFMS_JournalHeader(typJournal.ID, typConnection).ReviewProcessStatusID)
+        Assert.True(clsJournalFunction.ApproveJournal(typJournal.ID, lEnteredID, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typRead As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(typJournal.ID, typConnection)
+        Assert.Equal(lApprovedID, typRead.ReviewProcessStatusID)
+        Assert.Equal(typConnection.chlHandler.UserID, typRead.ApprovedByID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub GLLocationsAndCostCentresAreSavedFoundAndTheirCodesTaken()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typLocation As New cls_FMS_GL_Location With {.Code = "SYD", .Description = "Sydney"}
