@@ -1,4 +1,4 @@
-''' <summary>Receivables before invoicing, and fixed assets' depreciation: pre-invoices with their lines and sublines, an asset's depreciation with its transaction; on the stand-in database.</summary>
+''' <summary>Receivables before invoicing, and fixed assets' depreciation: pre-invoices with their lines and sublines, invoice runs of service charges, an asset's depreciation with its transaction and the bulk depreciation run; on the stand-in database.</summary>
 Public Class PreInvoiceTests
 
     <Fact>
@@ -178,6 +178,49 @@ Public Class PreInvoiceTests
         ' Each month's depreciation is an asset transaction of type 4, beside the purchase.
         Dim lDeprTypeID As Long = clsParamVar.GetClass(typConnection, "ASSET_TRANSACTION_TYPE", ManageParameters.ReturnTypes.Code, "4").ID
         Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [AMS_Transaction] WHERE [AssetID] = " & typAsset.ID & " AND [TypeID] = " & lDeprTypeID).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BulkDepreciationWritesOffAStraightLineAssetByTheDaysOfThePeriod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For nType As Integer = 1 To 6
+            AddParam(typConnection, "ASSET_TRANSACTION_TYPE", CStr(nType), nType)
+        Next
+        AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
+        Dim typPeriod As New cls_FMS_GL_Calendar With {.GLPeriod = "202601", .PeriodStartDate = #1/1/2026#, .PeriodEndDate = #1/31/2026#, .PeriodName = "January", .PeriodShortName = "Jan"}
+        Assert.True(clsGL_Year.InsertFMS_GL_Year(New cls_FMS_GL_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #12/31/2026#, .NoOfPeriods = 12}, typConnection))
+        typPeriod.YearID = typConnection.dbcConnector.Identity()
+        Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(typPeriod, typConnection))
+        typPeriod.ID = typConnection.dbcConnector.Identity()
+        ' A 365.00 asset written off straight line over 2026, nothing depreciated yet.
+        Dim typAsset As New cls_AMS_Asset With {.ProductID = 1, .LocationID = 3, .PurchaseDate = #1/1/2026#, .PurchaseCost = 365}
+        Assert.True(clsAsset.InsertAMS_Asset(typAsset, typConnection))
+        Dim dtlAssets As New DataTable
+        For Each sColumn As String In {"ID", "ProductID", "LocationID", "DepartmentID", "GLLocationID", "BookDeprMethodID", "TaxDeprMethodID", "InitialDeprID", "BookMethod", "TaxMethod"}
+            dtlAssets.Columns.Add(sColumn, GetType(Long))
+        Next
+        For Each sColumn As String In {"PurchaseCost", "ResidualValue", "BookDeprRate", "BookDeprInitial", "BookDeprYTDInitial", "TaxDeprRate", "TaxDeprInitial", "TaxDeprYTDInitial", "BookDeprTotal", "BookDeprYTDTotal", "TaxDeprTotal", "TaxDeprYTDTotal"}
+            dtlAssets.Columns.Add(sColumn, GetType(Double))
+        Next
+        For Each sColumn As String In {"PurchaseDate", "BookDeprStartDate", "BookDeprEndDate", "TaxDeprStartDate", "TaxDeprEndDate", "InitialDeprDate", "LastDeprDate"}
+            dtlAssets.Columns.Add(sColumn, GetType(Date))
+        Next
+        For Each sColumn As String In {"HasDepreciation", "BookManual", "TaxManual"}
+            dtlAssets.Columns.Add(sColumn, GetType(Boolean))
+        Next
+        dtlAssets.Columns.Add("AssetNo", GetType(String))
+        dtlAssets.Rows.Add(typAsset.ID, 1, 3, 0, 0, 0, 0, 0, 1, 1, 365, 0, 100, 0, 0, 100, 0, 0, 0, 0, 0, 0,
+                           #1/1/2026#, #1/1/2026#, #12/31/2026#, #1/1/2026#, #12/31/2026#, DBNull.Value, #1/1/2026#, False, False, False, typAsset.AssetNo)
+
+        Assert.Equal(1, New clsCalculateDepreciation().CalculateBulkAsset(New DataView(dtlAssets), typPeriod, typConnection))
+
+        ' 1.00 a day for January's 31 days, in book and tax.
+        Dim rowDepr As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [BookDepr], [TaxDepr], [DeprDate], [GLPeriodID] FROM [AMS_Depreciation] WHERE [AssetID] = " & typAsset.ID).Rows)
+        Assert.Equal(31D, CDec(rowDepr("BookDepr")))
+        Assert.Equal(31D, CDec(rowDepr("TaxDepr")))
+        Assert.Equal(#1/31/2026#, CDate(rowDepr("DeprDate")))
+        Assert.Equal(typPeriod.ID, CLng(rowDepr("GLPeriodID")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
