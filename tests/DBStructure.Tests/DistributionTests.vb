@@ -241,4 +241,34 @@ Public Class DistributionTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DepreciationIsDistributedThroughTheClientsLedgerAndReopenedWhenTheJournalIsCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        Try
+            Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+            AddParam(typConnection, "JOURNAL_TYPE", "DEPR", 18)
+            Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DEPR", 17)
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
+            Dim lDeprID As Long = typConnection.dbcConnector.Identity()
+            ' The depreciation screen's rows: each with its asset's category and expense account 70.
+            Dim dtvDepreciation As New DataView(typConnection.dbcConnector.GetDataTable("SELECT [ID], [AssetID], [BookDepr], 2 AS [CategoryID], 70 AS [GLAccountID], 0 AS [GLLocationID], [DeprDate] FROM [AMS_Depreciation]"))
+            Dim lJournalID As Long
+
+            Assert.True(clsDistributions_Depreciation.GenerateDistributions(dtvDepreciation, lJournalID, lPeriodID, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection)
+            Assert.Equal(31.0, typJournal.Amount)
+            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [Amount]")
+            Assert.Equal({15L, 70L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
+            Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
+            Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsDistributed] FROM [AMS_Depreciation] WHERE [ID] = " & lDeprID).Rows(0)(0)))
+            Assert.True(clsDistributions_Depreciation.CancelJournal(typJournal, typConnection))
+            Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsDistributed] FROM [AMS_Depreciation] WHERE [ID] = " & lDeprID).Rows(0)(0)))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
 End Class

@@ -186,7 +186,7 @@ Public Class PayablesTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22, its trade debtors account GL account 12, its bank GL account 10; receipts and payments post their lines against the bank; it sets up nothing else.</summary>
+    ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22, its trade debtors account GL account 12, its bank GL account 10; receipts and payments post their lines against the bank, depreciation against accumulated depreciation (GL account 15); it sets up nothing else.</summary>
     Friend Class ClientLedger
         Implements ClientSpecificInterface.iGeneralLedger
         ''' <summary>The GL location of the trade creditors account (none unless a test sets one).</summary>
@@ -278,7 +278,14 @@ Public Class PayablesTests
             Return Nothing
         End Function
         Public Function GetDistributionDetail_Depreciation(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, dtMaxDate As Date, typAMSDistribution As cls_AMSDistribution) As List(Of cls_FMS_DistributionDetail) Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_Depreciation
-            Return Nothing
+            ' The asset's depreciation expense against its accumulated depreciation, GL account 15.
+            Dim lstLines As New List(Of cls_FMS_DistributionDetail) From {New cls_FMS_DistributionDetail With {.GL_AccountID = typAMSDistribution.GLAccountID, .GL_LocationID = typAMSDistribution.GLLocationID, .Amount = CDec(typAMSDistribution.Amount)},
+                                                                        New cls_FMS_DistributionDetail With {.GL_AccountID = 15, .GL_LocationID = typAMSDistribution.GLLocationID, .Amount = -CDec(typAMSDistribution.Amount)}}
+            For Each typDetail As cls_FMS_DistributionDetail In lstLines
+                typDetail.DocumentTypeID = lDocTypeID : typDetail.DocumentRefID = typAMSDistribution.AssetDeprID : typDetail.DocumentDate = dtMaxDate
+                typDetail.JournalHeaderID = lJournalHeaderID : typDetail.GL_PeriodID = lGLPeriodID
+            Next
+            Return lstLines
         End Function
     End Class
 
