@@ -186,6 +186,27 @@ Public Class PayablesTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DraftPaymentIsRolledBackWithItsLinesButACommittedOneIsNot()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "PRE_CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "FolioNo", "F")
+        Dim lCreditorID As Long = AddCreditor(typConnection)
+        Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/20/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .ExchangeRate = 1}
+        typPayment.Details = {New cls_FMS_CreditorPaymentsLines With {.DocRefTypeID = 5, .DocRefID = 9, .AmountPaid = 40, ._OpeningBalance = 40}}
+        Dim lPaymentID As Long = clsCreditorPayment.InsertCreditorPayment(typPayment, False, 3, typConnection)
+
+        Assert.True(clsCreditorPayment.RollbackPrePayment(lPaymentID, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorPaymentsHeader]").Rows.Count)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorPaymentsLines]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' A committed payment (no folio number) is refused.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [FolioNo], [CreditorID], [TotalAmount]) VALUES ('CP0001', '', @CreditorID, 40)", New Hashtable From {{"@CreditorID", lCreditorID}}))
+        Assert.False(clsCreditorPayment.RollbackPrePayment(typConnection.dbcConnector.Identity(), typConnection))
+        Assert.Contains("clsCreditorPayment_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorPaymentsHeader]").Rows)
+    End Sub
+
     ''' <summary>The client's general ledger as a calling program supplies it: its trade creditors account is GL account 22, its trade debtors account GL account 12, its bank GL account 10; receipts and payments post their lines against the bank, depreciation against accumulated depreciation (GL account 15); it sets up nothing else.</summary>
     Friend Class ClientLedger
         Implements ClientSpecificInterface.iGeneralLedger

@@ -204,6 +204,32 @@ Public Class ReceivablesTests
     End Sub
 
     <Fact>
+    Public Sub PreReceiptIsRolledBackWithItsLinesButACommittedReceiptIsNot()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order the test below adds them: clsCashReceipt keeps their IDs for the process.
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "PRE_CASH_RECEIPT", "FMS_CashReceiptsHeader", "FolioNo", "PR")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lDebtorID)
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 60}
+        typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 60, ._DebtorID = lDebtorID, ._OpeningBalance = 110}}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceipt.GetSQL_InsertCashReceipt(typReceipt, False, 3, typConnection)))
+        Dim lReceiptID As Long = clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(" WHERE [CustomerID] = " & lDebtorID, typConnection).ID
+
+        Assert.True(clsCashReceipt.RollbackPreCashReceipt(lReceiptID, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CashReceiptsHeader]").Rows.Count)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CashReceiptsLines]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' A committed receipt (no folio number) is refused.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [CustomerID], [TotalAmount]) VALUES ('R0001', '', '', @DebtorID, 60)", New Hashtable From {{"@DebtorID", lDebtorID}}))
+        Assert.False(clsCashReceipt.RollbackPreCashReceipt(typConnection.dbcConnector.Identity(), typConnection))
+        Assert.Contains("clsCashReceipt_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CashReceiptsHeader]").Rows)
+    End Sub
+
+    <Fact>
     Public Sub PreReceiptTakesAFolioNumberAndPostsNothingToTheLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
