@@ -228,4 +228,34 @@ Public Class BankingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub NewStatementOpensAtTheClosingBalanceOfTheAccountsLastCommittedStatement()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' In the order the tests above add them: clsBankRecVariables keeps the IDs for the process.
+        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
+        ReceivablesTests.AddBankRecParams(typConnection)
+        clsBankRecVariables.Initialise(typConnection)
+        Dim lEnteredID As Long = clsParamVar.GetClass(typConnection, "BANK_RECONCILIATION_STATUS", ManageParameters.ReturnTypes.Code, "ENTERED").ID
+        Dim lCancelledID As Long = clsParamVar.GetClass(typConnection, "BANK_RECONCILIATION_STATUS", ManageParameters.ReturnTypes.Code, "CANCELLED").ID
+        ' February's statement closed at 1,000.00; March's was cancelled, a later one is still a draft, another is of account 2.
+        For Each objStatement In {New With {.Folio = "", .Date = #2/28/2026#, .Closing = 1000D, .StatusID = lEnteredID, .AccountID = 1L},
+                                  New With {.Folio = "", .Date = #3/15/2026#, .Closing = 1500D, .StatusID = lCancelledID, .AccountID = 1L},
+                                  New With {.Folio = "PBR0001", .Date = #3/20/2026#, .Closing = 1600D, .StatusID = lEnteredID, .AccountID = 1L},
+                                  New With {.Folio = "", .Date = #3/10/2026#, .Closing = 700D, .StatusID = lEnteredID, .AccountID = 2L}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankReconciliation] ([FolioNo], [ReconciliationNo], [StatementNo], [StatementDate], [ClosingBalance], [BankAccountID], [StatusID]) VALUES (@Folio, '', 'ST', @Date, @Closing, @AccountID, @StatusID)",
+                                                           New Hashtable From {{"@Folio", objStatement.Folio}, {"@Date", objStatement.Date}, {"@Closing", objStatement.Closing}, {"@AccountID", objStatement.AccountID}, {"@StatusID", objStatement.StatusID}}))
+        Next
+        Dim bFound As Boolean
+        Dim dteOpening As Date
+
+        Assert.Equal(1000D, clsBankReconciliation.GetLastStatementClosingBalance(bFound, 1, #3/31/2026#, dteOpening, typConnection))
+
+        Assert.True(bFound)
+        Assert.Equal(#3/1/2026#, dteOpening)
+        ' Before February's statement, the account has none.
+        Assert.Equal(0D, clsBankReconciliation.GetLastStatementClosingBalance(bFound, 1, #2/1/2026#, dteOpening, typConnection))
+        Assert.False(bFound)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
