@@ -106,6 +106,27 @@ Public Class ReceiptTests
     End Sub
 
     <Fact>
+    Public Sub PrintedStatementMarksTheOpenPostingsOfTheDebtorAndItsChildrenUpToThePeriod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D001', 'Acme Group')"))
+        Dim lParentID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ParentID]) VALUES ('D002', 'Acme Stores', @ParentID)", New Hashtable From {{"@ParentID", lParentID}}))
+        Dim lChildID As Long = typConnection.dbcConnector.Identity()
+        ' Postings of period 3: open (1), paid off in period 2 (2), of period 4 (3), the child's open one (4), one hidden from statements (5).
+        For Each objPosting In {New With {.DebtorID = lParentID, .PeriodID = 3, .PaidIn = 0, .Hide = 0}, New With {.DebtorID = lParentID, .PeriodID = 1, .PaidIn = 2, .Hide = 0},
+                                New With {.DebtorID = lParentID, .PeriodID = 4, .PaidIn = 0, .Hide = 0}, New With {.DebtorID = lChildID, .PeriodID = 3, .PaidIn = 0, .Hide = 0},
+                                New With {.DebtorID = lParentID, .PeriodID = 3, .PaidIn = 0, .Hide = 1}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_DebtorTransaction] ([DebtorID], [GLPeriodID], [GLPeriodID_FullyPaid_Allocated], [HideOnStatement], [TransactionAmount]) VALUES (@DebtorID, @PeriodID, @PaidIn, @Hide, 10)",
+                                                           New Hashtable From {{"@DebtorID", objPosting.DebtorID}, {"@PeriodID", objPosting.PeriodID}, {"@PaidIn", objPosting.PaidIn}, {"@Hide", objPosting.Hide}}))
+        Next
+
+        Assert.True(clsDebtorTransaction.UpdateStatementedFlag(lParentID, 3, True, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal({1L, 0L, 0L, 1L, 0L}, typConnection.dbcConnector.GetDataTable("SELECT [ShownOnStatement] FROM [FMS_DebtorTransaction] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub RolledBackReceiptIsReversedAndReopensTheInvoiceItPaid()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
