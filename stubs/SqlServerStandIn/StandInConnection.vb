@@ -19,6 +19,7 @@ Public Class StandInConnection
                          GetType(TSqlDatePart), GetType(TSqlYear), GetType(TSqlMonth), GetType(TSqlDay), GetType(TSqlStuff), GetType(TSqlDataLength), GetType(TSqlServerProperty), GetType(TSqlObjectProperty), GetType(TSqlStringAgg), GetType(TSqlAsDateOf)}
             SqliteFunction.RegisterFunction(typ)
         Next
+        SqliteFunction.RegisterFunction(GetType(TSqlDecimalText))
     End Sub
 
     ''' <summary>The shared SQLite connection to the file, while this connection is open.</summary>
@@ -182,6 +183,57 @@ Friend Class StandInDatabase
             If oDefinition Is Nothing OrElse TypeOf oDefinition Is DBNull Then Return Nothing
             Return CStr(oDefinition)
         End Using
+    End Function
+
+    ''' <summary>The places of each column name that every table of the database declares decimal with the same places (MONEY: 2, as text shows it).</summary>
+    Private _dicDecimalPlaces As Dictionary(Of String, Integer)
+    Private _lDecimalPlacesSchema As Long = -1
+
+    ''' <summary>
+    ''' The places with which SQL Server writes column sColumn as text: those of its DECIMAL(p, s) declaration, 2 for MONEY;
+    ''' -1 where a table declares that name otherwise or the tables disagree.
+    ''' </summary>
+    Friend Function DecimalPlaces(sColumn As String) As Integer
+        Using cmd = Sqlite.CreateCommand()
+            cmd.CommandText = "PRAGMA schema_version"
+            Dim lSchema As Long = Convert.ToInt64(cmd.ExecuteScalar())
+            If lSchema <> _lDecimalPlacesSchema Then
+                Dim dicPlaces As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+                Dim lstTables As New List(Of String)
+                cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table'"
+                Using rdr = cmd.ExecuteReader()
+                    While rdr.Read()
+                        lstTables.Add(rdr.GetString(0))
+                    End While
+                End Using
+                For Each sTable In lstTables
+                    cmd.CommandText = "PRAGMA table_info([" & sTable.Replace("]", "]]") & "])"
+                    Using rdr = cmd.ExecuteReader()
+                        While rdr.Read()
+                            ' Declared as TSqlBatch.RewriteColumns writes it: DECIMAL REAL(18,4).
+                            Dim sType As String = If(rdr.IsDBNull(2), "", rdr.GetString(2)).ToUpperInvariant()
+                            Dim sName0 As String = sType.Split({"("c, " "c}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+                            Dim asSize = If(sType.Contains("("), sType.Substring(sType.IndexOf("("c) + 1).TrimEnd(")"c, " "c).Split(","c), New String() {})
+                            Dim iPlaces As Integer = -1
+                            If sName0 = "MONEY" OrElse sName0 = "SMALLMONEY" Then
+                                iPlaces = 2
+                            ElseIf sName0 = "DECIMAL" OrElse sName0 = "NUMERIC" Then
+                                iPlaces = If(asSize.Length > 1 AndAlso IsNumeric(asSize(1)), CInt(asSize(1)), 0)
+                            End If
+                            Dim iKept As Integer
+                            Dim sName As String = rdr.GetString(1)
+                            If dicPlaces.TryGetValue(sName, iKept) AndAlso iKept <> iPlaces Then iPlaces = -1
+                            dicPlaces(sName) = iPlaces
+                        End While
+                    End Using
+                Next
+                _dicDecimalPlaces = dicPlaces
+                _lDecimalPlacesSchema = lSchema
+            End If
+        End Using
+        Dim iResult As Integer
+        If _dicDecimalPlaces.TryGetValue(sColumn, iResult) Then Return iResult
+        Return -1
     End Function
 
     ''' <summary>Runs one statement with no result on the shared connection.</summary>

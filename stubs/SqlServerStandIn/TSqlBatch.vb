@@ -1034,6 +1034,8 @@ Friend Module TSqlBatch
                 Next
                 If iComma > 0 Then
                     Dim sType = Join(lst, iNext + 1, iComma - 1).Trim()
+                    ' CONVERT(VARCHAR(n), decimal column): the column's places (DecimalText).
+                    If lst(NextSignificant(lst, iNext)).IsWord(_TextTypes) AndAlso SplitTopLevel(lst, iNext + 1, iClose - 1).Count = 2 Then DecimalText(lst, iComma + 1, iClose - 1)
                     lst.RemoveRange(iNext + 1, iComma - iNext - 1)
                     lst.Insert(iNext + 1, New Token(TokenKind.Text, "'" & sType & "'"))
                 End If
@@ -1072,6 +1074,9 @@ Friend Module TSqlBatch
                         lst.RemoveRange(iAs, iClose - iAs)
                         lst.Insert(iAs, New Token(TokenKind.Word, " AS REAL), " & iScale & If(iScale = 0, ") AS INTEGER", "")))
                         lst(i) = New Token(TokenKind.Word, If(iScale = 0, "CAST(ROUND(CAST", "ROUND(CAST"))
+                    ElseIf lst(iType).IsWord(_TextTypes) Then
+                        ' CAST(decimal column AS VARCHAR(n)): the column's places (DecimalText).
+                        DecimalText(lst, iNext + 1, iAs - 1)
                     ElseIf lst(iType).IsWord(_DateTypes) OrElse lst(iType).IsWord("BIT") Then
                         Dim sType = Join(lst, iType, iClose - 1).Trim()
                         lst.RemoveRange(iAs, iClose - iAs)
@@ -1212,6 +1217,20 @@ Friend Module TSqlBatch
         Next
         Return False
     End Function
+
+    ''' <summary>
+    ''' CONVERT / CAST of a column to text, at tokens iStart..iEnd: SQL Server writes a decimal column with its declared
+    ''' places (DECIMAL(18,4) 12.5 gives 12.5000, MONEY 2 places), where SQLite's REAL gives 12.5. The column becomes
+    ''' TSQL_DECIMALTEXT(column, 'name'), which the database's declaration of that name formats (TSqlDecimalText).
+    ''' </summary>
+    Private Sub DecimalText(lst As List(Of Token), iStart As Integer, iEnd As Integer)
+        Dim iFirst = NextSignificant(lst, iStart - 1)
+        Dim iLast = PrevSignificant(lst, iEnd + 1)
+        If iFirst < 0 OrElse iLast < iFirst OrElse iLast > iEnd OrElse Not IsColumnReference(lst, iFirst, iLast) Then Exit Sub
+        Dim sColumn As String = TSqlRoutines.PlainName(lst(iLast).Text)
+        lst.Insert(iLast + 1, New Token(TokenKind.Word, ", '" & sColumn.Replace("'", "''") & "')"))
+        lst.Insert(iFirst, New Token(TokenKind.Word, "TSQL_DECIMALTEXT("))
+    End Sub
 
     ''' <summary>True where tokens iStart..iEnd name a column ([T.]col), not a variable or a literal.</summary>
     Private Function IsColumnReference(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean

@@ -328,6 +328,25 @@ Public Class TSqlVarSet
     End Function
 End Class
 
+''' <summary>
+''' TSQL_DECIMALTEXT(value, 'column'): a decimal column's value as the text SQL Server's CONVERT / CAST to VARCHAR gives,
+''' with the places the database declares for that column name (StandInDatabase.DecimalPlaces: 12.5 in DECIMAL(18,4) is
+''' 12.5000); any other value as it is.
+''' </summary>
+<SqliteFunction(Name:="TSQL_DECIMALTEXT", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlDecimalText
+    Inherits SqliteFunction
+    Private ReadOnly _dbOwner As StandInDatabase = StandInDatabase.Opening
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        Dim oValue As Object = args(0)
+        If Not (TypeOf oValue Is Double OrElse TypeOf oValue Is Long) Then Return oValue
+        Dim iPlaces As Integer = _dbOwner.DecimalPlaces(Convert.ToString(args(1)))
+        If iPlaces < 0 Then Return oValue
+        Return Convert.ToDouble(oValue).ToString("F" & iPlaces, CultureInfo.InvariantCulture)
+    End Function
+End Class
+
 ''' <summary>TSQL_GETVAR('@v'): the value the batch's variable @v holds now.</summary>
 <SqliteFunction(Name:="TSQL_GETVAR", Arguments:=1, FuncType:=FunctionType.Scalar)>
 Public Class TSqlVarGet

@@ -133,4 +133,23 @@ Public Class StandInTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ConsignmentLinesShowTheDangerousGoodsWeightWithItsDeclaredPlaces()
+        ' GetSQL_TMS_ConsignmentLine: CONVERT(VARCHAR(100), [DGWeightValue]) + [DGWeightType]; the column is DECIMAL(18,4),
+        ' which SQL Server writes with its four places.
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT", "TMS_Consignment", "Consignment_Number", "CN")
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #3/2/2026#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders"}
+        typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
+        typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}
+        typConsignment.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Solvent", .Items = 2, .Weight = 30, .DGWeightValue = 12.5D, .DGWeightType = "KG"},
+                                           New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 80}}
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dtsLines As DataSet = clsConsignmentLine.GetConsignmentLines(typConsignment, typConnection)
+
+        Assert.Equal("Solvent 12.5000KG;Cartons ", String.Join(";", dtsLines.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Description") & " " & r("DGWeight"))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
