@@ -1078,6 +1078,7 @@ Friend Module TSqlBatch
                         ' CAST(decimal column AS VARCHAR(n)): the column's places (DecimalText).
                         DecimalText(lst, iNext + 1, iAs - 1)
                     ElseIf lst(iType).IsWord(_DateTypes) OrElse lst(iType).IsWord("BIT") Then
+                        If lst(iType).IsWord("DATE") Then DateLiteralCompared(lst, iClose)
                         Dim sType = Join(lst, iType, iClose - 1).Trim()
                         lst.RemoveRange(iAs, iClose - iAs)
                         lst.Insert(iNext + 1, New Token(TokenKind.Text, "'" & sType & "'"))
@@ -1230,6 +1231,20 @@ Friend Module TSqlBatch
         Dim sColumn As String = TSqlRoutines.PlainName(lst(iLast).Text)
         lst.Insert(iLast + 1, New Token(TokenKind.Word, ", '" & sColumn.Replace("'", "''") & "')"))
         lst.Insert(iFirst, New Token(TokenKind.Word, "TSQL_DECIMALTEXT("))
+    End Sub
+
+    ''' <summary>
+    ''' CAST(x AS DATE) op 'text' (the CAST ending at iClose): SQL Server reads the text as a date, so that
+    ''' CAST(x AS DATE) = '2026-03-02T00:00:00.000' holds on that day; the stand-in's DATE is the text 2026-03-02, so the
+    ''' text becomes CONVERT('DATE', 'text') too.
+    ''' </summary>
+    Private Sub DateLiteralCompared(lst As List(Of Token), iClose As Integer)
+        Dim iOperator = NextSignificant(lst, iClose)
+        If iOperator < 0 OrElse lst(iOperator).Kind <> TokenKind.Symbol OrElse Array.IndexOf(_Comparisons, lst(iOperator).Text) < 0 Then Exit Sub
+        Dim iText = NextSignificant(lst, iOperator)
+        If iText < 0 OrElse lst(iText).Kind <> TokenKind.Text Then Exit Sub
+        lst.Insert(iText + 1, New Token(TokenKind.Symbol, ")"))
+        lst.Insert(iText, New Token(TokenKind.Word, "CONVERT('DATE', "))
     End Sub
 
     ''' <summary>True where tokens iStart..iEnd name a column ([T.]col), not a variable or a literal.</summary>

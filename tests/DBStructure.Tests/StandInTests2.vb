@@ -152,4 +152,27 @@ Public Class StandInTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub OrderFitsTheProposedManifestOfItsDeliveryRunStartingThatDay()
+        ' CheckFleetCapacity: CAST(EstStartDateTime AS DATE) = '2026-03-02T00:00:00.000'; SQL Server reads the text as a
+        ' date, so the manifest starting at 06:30 that day is found.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colManifest As New Hashtable From {{"@StatusID", TestDatabase.AddParam(typConnection, "MANIFEST_STATUS", "PROPOSED", e_ManifestStatus.Proposed)}, {"@Start", #3/2/2026 6:30:00 AM#}}
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [TMS_Manifest] ([DeliveryRunID], [EstStartDateTime], [StatusID]) VALUES (7, @Start, @StatusID)", colManifest))
+            colManifest("@ManifestID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [WeightCapacity], [CubicCapacity]) VALUES ('TRK1', 1000, 10)"))
+            colManifest("@FleetID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [TMS_ManifestFleet] ([ManifestID], [FleetID]) VALUES (@ManifestID, @FleetID)", colManifest))
+        End With
+        Dim typOrder As New cls_SalesOrder With {.DeliveryRunID = 7}
+        typOrder.SalesOrderLines = {New cls_SalesOrderLine With {.QtyOrdered = 5, ._ProductWeight = 10, ._ProductVolume = 0.1D}}
+        Dim lPreferManifestID As Long = 0
+
+        Assert.True(clsDeliveryRun.CheckFleetCapacity(typOrder, #3/2/2026#, typConnection, lPreferManifestID))
+
+        Assert.Equal(CLng(colManifest("@ManifestID")), lPreferManifestID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
