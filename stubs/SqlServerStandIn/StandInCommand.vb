@@ -13,8 +13,6 @@ Public Class StandInCommand
     Private ReadOnly _prmParameters As New StandInParameterCollection
     ''' <summary>The batch's cursors by name: each its SELECT, and from OPEN its rows and the next row's number.</summary>
     Private ReadOnly _dicCursors As New Dictionary(Of String, StandInCursor)(StringComparer.OrdinalIgnoreCase)
-    ''' <summary>The declared type of each variable of the batch (DECLARE @v type).</summary>
-    Private ReadOnly _dicVariableTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     Private Class StandInCursor
         Public Sql As String
@@ -121,35 +119,10 @@ Public Class StandInCommand
         Next
         If dicVariables IsNot Nothing Then
             For Each kv In dicVariables
-                cmd.Parameters.Add(New SqliteParameter(kv.Key, VariableValue(kv.Key, kv.Value)))
+                cmd.Parameters.Add(New SqliteParameter(kv.Key, kv.Value))
             Next
         End If
         Return cmd
-    End Function
-
-    ''' <summary>
-    ''' A value as the variable's declared type holds it, as SQL Server converts on assignment: a number with a fraction
-    ''' in an integer type loses it (1.0 in DECLARE @n INT is 1); a whole number in a decimal type keeps a fraction in
-    ''' arithmetic (7 in DECIMAL(18,2), divided by 2, is 3.5) and is rounded to the type's places (a whole number for none).
-    ''' </summary>
-    Private Function VariableValue(sName As String, oValue As Object) As Object
-        Dim sType As String = Nothing
-        If TSqlDates.IsNull(oValue) OrElse Not _dicVariableTypes.TryGetValue(sName, sType) Then Return oValue
-        If Not (TypeOf oValue Is Long OrElse TypeOf oValue Is Integer OrElse TypeOf oValue Is Double OrElse TypeOf oValue Is Decimal OrElse TypeOf oValue Is Single) Then Return oValue
-        Dim asType = sType.ToUpperInvariant().Replace(" ", "").Split({"("c, ","c, ")"c}, StringSplitOptions.RemoveEmptyEntries)
-        Select Case asType(0)
-            Case "INT", "BIGINT", "SMALLINT", "TINYINT"
-                Return CLng(Math.Truncate(Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture)))
-            Case "DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY"
-                Dim iScale As Integer = If(asType(0).EndsWith("MONEY"), 4, If(asType.Length > 2, CInt(asType(2)), 0))
-                Dim dblValue As Double = Math.Round(Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture), iScale, MidpointRounding.AwayFromZero)
-                ' With no places the value stays whole, and is written so (5, not 5.0).
-                If iScale = 0 Then Return CLng(dblValue)
-                Return dblValue
-            Case "FLOAT", "REAL"
-                Return Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture)
-        End Select
-        Return oValue
     End Function
 
     ''' <summary>Runs each statement in turn; the rows of each SELECT become a table of the result.</summary>
@@ -177,7 +150,7 @@ Public Class StandInCommand
             Select Case st.Kind
                 Case StatementKind.DeclareVariables, StatementKind.SetVariable
                     For Each kv In st.VariableTypes
-                        _dicVariableTypes(kv.Key) = kv.Value
+                        Database.VariableTypes(kv.Key) = kv.Value
                     Next
                     For Each kv In st.Variables
                         Dim oValue As Object = DBNull.Value
@@ -186,7 +159,7 @@ Public Class StandInCommand
                                 oValue = cmd.ExecuteScalar()
                             End Using
                         End If
-                        dicVariables(kv.Key) = VariableValue(kv.Key, If(oValue, DBNull.Value))
+                        dicVariables(kv.Key) = Database.AsDeclared(kv.Key, If(oValue, DBNull.Value))
                     Next
                 Case StatementKind.Sql
                     Dim asProbe As String() = ProbeTypes(st, dicVariables)
@@ -294,7 +267,7 @@ Public Class StandInCommand
                 If cur.Rows Is Nothing Then Throw New InvalidOperationException("The cursor is not open.")
                 If cur.NextRow < cur.Rows.Count Then
                     For k As Integer = 0 To st.Variables.Count - 1
-                        dicVariables(st.Variables(k).Key) = cur.Rows(cur.NextRow)(k)
+                        dicVariables(st.Variables(k).Key) = Database.AsDeclared(st.Variables(k).Key, cur.Rows(cur.NextRow)(k))
                     Next
                     cur.NextRow += 1
                     dicVariables(TSqlBatch.FetchStatus) = 0L

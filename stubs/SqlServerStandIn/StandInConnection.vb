@@ -129,6 +129,34 @@ Friend Class StandInDatabase
     Friend ReadOnly Transactions As New List(Of StandInTransaction)
     ''' <summary>The T-SQL variables of the statement that runs now (TSqlVarSet and TSqlVarGet use them).</summary>
     Friend Variables As Dictionary(Of String, Object)
+    ''' <summary>The declared type of each variable, as last declared (DECLARE @v type).</summary>
+    Friend ReadOnly VariableTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
+    ''' <summary>
+    ''' The value as the variable holds it, as SQL Server converts on assignment (DECLARE, SET, SELECT @v =, FETCH INTO):
+    ''' a number with a fraction in a whole-number type loses it (1.0 from a DECIMAL column in DECLARE @n INT is 1); a
+    ''' whole number in a decimal type keeps a fraction in arithmetic (7 in DECIMAL(18,2), divided by 2, is 3.5) and is
+    ''' rounded to the type's places (a whole number for none).
+    ''' </summary>
+    Friend Function AsDeclared(sVariable As String, oValue As Object) As Object
+        Dim sType As String = Nothing
+        If TSqlDates.IsNull(oValue) OrElse Not VariableTypes.TryGetValue(sVariable, sType) Then Return oValue
+        If Not (TypeOf oValue Is Long OrElse TypeOf oValue Is Integer OrElse TypeOf oValue Is Double OrElse TypeOf oValue Is Decimal OrElse TypeOf oValue Is Single) Then Return oValue
+        Dim asType = sType.ToUpperInvariant().Replace(" ", "").Split({"("c, ","c, ")"c}, StringSplitOptions.RemoveEmptyEntries)
+        If asType.Length = 0 Then Return oValue
+        Select Case asType(0)
+            Case "INT", "BIGINT", "SMALLINT", "TINYINT"
+                Return CLng(Math.Truncate(Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture)))
+            Case "DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY"
+                Dim iScale As Integer = If(asType(0).EndsWith("MONEY"), 4, If(asType.Length > 2, CInt(asType(2)), 0))
+                Dim dblValue As Double = Math.Round(Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture), iScale, MidpointRounding.AwayFromZero)
+                If iScale = 0 Then Return CLng(dblValue)
+                Return dblValue
+            Case "FLOAT", "REAL"
+                Return Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture)
+        End Select
+        Return oValue
+    End Function
     Private _iSavepoint As Integer
 
     Private Sub New(sFile As String)
