@@ -3231,6 +3231,7 @@ CREATE TABLE [StockOrder] (
     [SellExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [StatusID] INT NOT NULL DEFAULT 0,
     [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
     [ETADate] DATETIME NULL,
     [Instructions] NVARCHAR(255) NULL,
     [OrderNotes] NVARCHAR(255) NULL,
@@ -4014,10 +4015,44 @@ CREATE TABLE [SenderReceiver] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(255) NOT NULL DEFAULT '',
     [Name] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ContactPerson] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Notes] NVARCHAR(MAX) NULL,
+    [Active] INT NOT NULL DEFAULT 1,
+    [AddressID] INT NOT NULL DEFAULT 0,
     [DebtorID] INT NOT NULL DEFAULT 0,
+    [DebtorDefault] INT NOT NULL DEFAULT 0,
     [CreditorID] INT NOT NULL DEFAULT 0,
+    [CreditorDefault] INT NOT NULL DEFAULT 0,
+    [PickupDeliveryAreaID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL,
+    [SalesManID] INT NOT NULL DEFAULT 0,
+    [SalesAreaID] INT NOT NULL DEFAULT 0,
+    [DealerID] INT NOT NULL DEFAULT 0,
     [DeliveryRunID] INT NOT NULL DEFAULT 0,
-    [DropSequence] INT NOT NULL DEFAULT 0
+    [DropSequence] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [FreightTypeID] INT NOT NULL DEFAULT 0,
+    [PreDeliveryConfirmation] INT NOT NULL DEFAULT 0,
+    [SalesWarehouseID] INT NOT NULL DEFAULT 0,
+    [MergeBackOrdersFlag] INT NOT NULL DEFAULT 0,
+    [SubcontractorChargeAccountID] INT NOT NULL DEFAULT 0,
+    [SubcontractorCalculationAccountID] INT NOT NULL DEFAULT 0,
+    [SenderReceiverGroupID] INT NOT NULL DEFAULT 0,
+    [DirectDeliveryFlag] INT NOT NULL DEFAULT 0,
+    [ConsignmentPickupOptionID] INT NOT NULL DEFAULT 0,
+    [VendorNumber] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ExciseDoesNotApply] INT NOT NULL DEFAULT 0,
+    [SpecialInstructions] NVARCHAR(MAX) NULL,
+    [HandUnloadFlag] INT NOT NULL DEFAULT 0,
+    [TailLiftFlag] INT NOT NULL DEFAULT 0,
+    [DangerousGoodsFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [FMS_BankDeposit] (
@@ -4507,6 +4542,7 @@ CREATE TABLE [CustomerOrder] (
     [DispatchBinID] INT NOT NULL DEFAULT 0,
     [OperationalStatusID] INT NOT NULL DEFAULT 0,
     [FinancialStatusID] INT NOT NULL DEFAULT 0,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
     [Instructions] NVARCHAR(255) NOT NULL DEFAULT '',
     [OrderPrinted] INT NOT NULL DEFAULT 0,
     [DespatchDockedPrinted] INT NOT NULL DEFAULT 0,
@@ -6782,7 +6818,23 @@ CREATE TABLE [FML_TSTimeCardUpdateDetail] (
     [HoursAdded] FLOAT NOT NULL DEFAULT 0
 )
 GO
--- Trigger queues: consignment and manifest line changes waiting to be sent on.
+-- Trigger queues: changes logged against a record (a manifest line's new status: NewValue), and what has been done
+-- with them, for consignments and manifest lines (one row an action, TriggerActionEnum), and the manifest lines'
+-- changes consolidated a consignment and manifest at a time.
+CREATE TABLE [TriggerQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [FieldName] NVARCHAR(255) NULL,
+    [OldValue] NVARCHAR(255) NULL,
+    [NewValue] NVARCHAR(255) NULL,
+    [NumField1] INT NOT NULL DEFAULT 0,
+    [NumField2] INT NOT NULL DEFAULT 0,
+    [NumField3] INT NOT NULL DEFAULT 0,
+    [LogDateTime] DATETIME NULL,
+    [UserID] INT NOT NULL DEFAULT 0
+)
+GO
 CREATE TABLE [TriggerQueue_Consignment] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [TriggerQueueID] INT NOT NULL DEFAULT 0,
@@ -6794,6 +6846,7 @@ CREATE TABLE [TriggerQueue_ManifestLine] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [TriggerQueueID] INT NOT NULL DEFAULT 0,
     [ManifestLineID] INT NOT NULL DEFAULT 0,
+    [TriggerActionEnum] INT NOT NULL DEFAULT 0,
     [CompletedFlag] INT NOT NULL DEFAULT 0,
     [CompletedDateTime] DATETIME NULL,
     [ConsolidationGUID] NVARCHAR(255) NULL
@@ -6805,7 +6858,6 @@ CREATE TABLE [TriggerQueue_ManifestLines_Consolidated] (
     [ManifestID] INT NOT NULL DEFAULT 0,
     [ManifestType] INT NOT NULL DEFAULT 0,
     [ItemsAffected] NVARCHAR(255) NULL,
-    [NewStatusID] INT NOT NULL DEFAULT 0,
     [StatusChangedDateTime] DATETIME NULL,
     [CompletedFlag] INT NOT NULL DEFAULT 0,
     [CompletedDateTime] DATETIME NULL,
@@ -7008,7 +7060,10 @@ GO
 -- now (grdConsignmentItemLine: %CONNOTEID%), a pallet load's pallets with their products (grdPalletLoadProducts:
 -- %PalletLoadID%), a trip plan's planned lines in the driver's time (grdTripPlanEst: %TripPlanID%, %TimeZoneID%), a work
 -- diary's lines in the diary's time with the fatigue reason of a breach (grdWorkDiary: %WorkDiaryID%, %LangID%; its caller
--- adds the ORDER BY).
+-- adds the ORDER BY), the documents a sender/receiver has on a manifest to confirm before pickup or delivery (their
+-- customer orders delivered to it, DocumentType 1, and stock orders picked up from it, 2, on the manifest's pickup and
+-- backload lines; Notes names the document) (grdPrePickupDeliveryConfirmation_Lines: %ManifestID%, %SenderReceiverID%,
+-- %LangID%).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
 VALUES ('grdConsignmentItemLine',
  'SELECT I.[ID], I.[ConsignmentLineID], I.[ItemNo], I.[Items], I.[Pallets], I.[PalletSpaces], I.[Weight], I.[Cubic], I.[DGWeightValue], ISNULL(I.[Barcode], '''') AS [Barcode], I.[Barcode2D], I.[ArticleNumber], I.[LastScanDate], I.[PODID], I.[CustomerOrderLineID], I.[StockOrderLineID], I.[ChildCNItemLineID], L.[Description], P.[LocationReferenceTypeID], P.[LocationReferenceID] FROM [TMS_CNItemLine] AS I INNER JOIN [TMS_ConsignmentLine] AS L ON L.[ID] = I.[ConsignmentLineID] LEFT JOIN [TMS_ConsignmentPlanning] AS P ON P.[CNItemLineID] = I.[ID] AND P.[InActualFlag] = 1 AND P.[OutActualFlag] = 0 WHERE L.[ConsignmentID] = %CONNOTEID% ORDER BY L.[ID], I.[ItemNo]',
@@ -7021,7 +7076,10 @@ VALUES ('grdConsignmentItemLine',
  '', 0, GETDATE(), 0, 0, 0, 0, 'A work diary''s lines: %WorkDiaryID% the diary, %LangID% the language of the reason; ordered by its caller.', 'Work diary'),
 ('grdTripPlanEst',
  'SELECT E.[ID], E.[TripPlanID], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [LineTime], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineDate], dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [DispLineTime], E.[Location], E.[BreakTypeID], E.[BreakLength], DATEADD(MINUTE, CAST(E.[BreakLength] * 60 AS INT), dbo.ConvertFromUTCDate(E.[LineTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag])) AS [EndRestTime], E.[CompliesFlag], E.[CompCompliesFlag], E.[ReasonID], E.[Notes], E.[RuleID], dbo.ConvertFromUTCDate(E.[BreachTime], TZ.[ID], TZ.[Offset], TZ.[DSTUsedFlag]) AS [BreachTime] FROM [TMS_TripPlanEstLine] AS E LEFT JOIN [TimeZone] AS TZ ON TZ.[ID] = %TimeZoneID% WHERE E.[TripPlanID] = %TripPlanID% ORDER BY E.[LineTime]',
- '', 0, GETDATE(), 0, 0, 0, 0, 'A trip plan''s planned lines: %TripPlanID% the plan, %TimeZoneID% the driver''s time zone.', 'Trip plan')
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A trip plan''s planned lines: %TripPlanID% the plan, %TimeZoneID% the driver''s time zone.', 'Trip plan'),
+('grdPrePickupDeliveryConfirmation_Lines',
+ 'SELECT DISTINCT 1 AS [DocumentType], CO.[ID] AS [DocumentID], C.[ID] AS [ConsignmentID], C.[Consignment_Number], ''Cust. Order '' + CO.[OrderNo] + ''-'' + CO.[BackOrderNo] AS [Notes] FROM [TMS_ManifestLine] AS ML INNER JOIN [TMS_CNItemLine] AS CNIL ON CNIL.[ID] = ML.[CNItemLineID] INNER JOIN [CustomerOrderLine] AS COL ON COL.[ID] = CNIL.[CustomerOrderLineID] INNER JOIN [CustomerOrder] AS CO ON CO.[ID] = COL.[CustomerOrderID] INNER JOIN [TMS_Consignment] AS C ON C.[ID] = ML.[ConsignmentID] WHERE ML.[ManifestID] = %ManifestID% AND ML.[ManifestType] IN (1, 9) AND CNIL.[CustomerOrderLineID] > 0 AND C.[ReceiverID] = %SenderReceiverID% UNION SELECT DISTINCT 2, SO.[ID], C.[ID], C.[Consignment_Number], ''Stock Order '' + ISNULL(SO.[OrderNo], '''') + ''-'' + ISNULL(SO.[BackOrderNo], '''') FROM [TMS_ManifestLine] AS ML INNER JOIN [TMS_CNItemLine] AS CNIL ON CNIL.[ID] = ML.[CNItemLineID] INNER JOIN [StockOrderLine] AS SOL ON SOL.[ID] = CNIL.[StockOrderLineID] INNER JOIN [StockOrder] AS SO ON SO.[ID] = SOL.[StockOrderID] INNER JOIN [TMS_Consignment] AS C ON C.[ID] = ML.[ConsignmentID] WHERE ML.[ManifestID] = %ManifestID% AND ML.[ManifestType] IN (1, 9) AND CNIL.[StockOrderLineID] > 0 AND C.[SenderID] = %SenderReceiverID% ORDER BY [Consignment_Number], [DocumentType], [DocumentID]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'A sender/receiver''s documents to confirm on a manifest: %ManifestID% the manifest, %SenderReceiverID% the sender/receiver, %LangID% the language.', 'Pre-pickup/delivery confirmation')
 GO
 INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
 VALUES ('grdConsignmentItemLine', 'ItemNo', 'Item', '', 1, 50), ('grdConsignmentItemLine', 'Description', 'Description', '', 2, 200),
@@ -8976,6 +9034,59 @@ SELECT 0 AS [ID], 0 AS [StorageChargeID], Charge.[PrincipalID] AS [PrincipalID],
  LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
  ORDER BY [PrincipalID], [ChargeDate], [BinLocationCode], [ProductCode]', '', 'Storage charge lines by pallet and week')
 GO
+-- Warehouse service charges and credits: a principal's charge document (numbered by SERVICE_CHARGE) and its
+-- priced lines, the credits against them, which invoicing links to its invoice (InvoiceID, StatusID). Their lines'
+-- rates and totals are typed as the customer and stock order lines' are, with which the warehouse invoice merges them.
+CREATE TABLE [WMS_ServiceCharge] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeNo] NVARCHAR(20) NULL,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ChargeDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(50) NULL,
+    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ChargeTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [Generated] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [WMS_ServiceChargeLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceChargeID] INT NOT NULL DEFAULT 0,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL,
+    [StockSnapshotSummaryID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A principal's charging units for customer and stock orders, by warehouse and product group (0 for any).
+CREATE TABLE [WMS_PrincipalDefault] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [CustOrderChargingUOM] INT NOT NULL DEFAULT 0,
+    [StockOrderChargingUOM] INT NOT NULL DEFAULT 0,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [UpdatedByID] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [DateUpdated] DATETIME NULL,
+    [Active] INT NOT NULL DEFAULT 1
+)
+GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
 -- (issue 15 writes here)
 -- Aged trial balances (clsDebtorTransaction.GetAgeings and GetAgeingsFull, clsCreditorTransaction.GetAgeings): each
@@ -9274,7 +9385,9 @@ CREATE TABLE [GLMatrixDetail] (
     [AccountID] INT NOT NULL DEFAULT 0,
     [LocationID] INT NOT NULL DEFAULT 0,
     [Active] INT NOT NULL DEFAULT 0,
-    [CostCentreID] INT NOT NULL DEFAULT 0
+    [CostCentreID] INT NOT NULL DEFAULT 0,
+    [Detail] DATETIME NULL,
+    [EndDate] DATETIME NULL
 )
 GO
 -- GL budgets and movements: the budget per year, account and location; the movement and budget per period
@@ -9615,6 +9728,51 @@ CREATE TABLE [FMS_PreInvoiceSubLines] (
     [NumField6] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [NumField7] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [DocumentLineID] INT NOT NULL DEFAULT 0
+)
+GO
+-- Service credits a warehouse gives a debtor against its charges, with their lines, that invoice runs take onto pre-invoices
+CREATE TABLE [WMS_ServiceCredit] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ServiceCreditNo] NVARCHAR(20) NOT NULL DEFAULT '',
+    [PrincipalID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [CreditDate] DATETIME NULL,
+    [CustomerReference] NVARCHAR(50) NOT NULL DEFAULT '',
+    [CreditScopeID] INT NOT NULL DEFAULT 0,
+    [InvoiceRefID] INT NOT NULL DEFAULT 0,
+    [DocumentRefTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentRefID] INT NOT NULL DEFAULT 0,
+    [DocumentNo] NVARCHAR(50) NOT NULL DEFAULT '',
+    [CreditReasonID] INT NOT NULL DEFAULT 0,
+    [SubTotal] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [Total] DECIMAL(18,2) NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NOT NULL DEFAULT '',
+    [StatusID] INT NOT NULL DEFAULT 0,
+    [EnteredByUserID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [InvoiceID] INT NOT NULL DEFAULT 0,
+    [ManualTaxFlag] INT NOT NULL DEFAULT 0,
+    [CalculatedTax] FLOAT NULL
+)
+GO
+CREATE TABLE [WMS_ServiceCreditLine] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ChargeTypeID] INT NOT NULL DEFAULT 0,
+    [ProductGroupID] INT NOT NULL DEFAULT 0,
+    [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [TaxID] INT NOT NULL DEFAULT 0,
+    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [Tax] FLOAT NOT NULL DEFAULT 0,
+    [ServiceCreditID] INT NOT NULL DEFAULT 0,
+    [ChargeZoneID] INT NOT NULL DEFAULT 0,
+    [DebitLine] INT NOT NULL DEFAULT 0,
+    [DocumentRefTypeID] INT NOT NULL DEFAULT 0,
+    [DocumentRefID] INT NOT NULL DEFAULT 0,
+    [Notes] NVARCHAR(MAX) NULL
 )
 GO
 -- Replacement invoices: the invoice an invoice replaces, and why.
@@ -11324,6 +11482,34 @@ VALUES ('grdStockPutawayBatchBin',
     WHERE PBB.[PutAwayID] = %PutAwayID%',
     'PBB.[ID]', 0, 0, 0, 0, 0, 'The batches and bins of one put-away', 'Put-away batches')
 GO
+-- Stored statement grdPlanBatchCards (clsMasterBatchPlanning.LoadSchedulesToGrid, LoadMasterBatchScheduleToGrid): the shift
+-- schedules of batch cards, each with its card, product, work centre, shift and unit; %WhereClause% names the cards by BatchCardID.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdPlanBatchCards',
+    'SELECT * FROM (SELECT BCP.[ID], BCP.[BatchCardID], BC.[BatchNumber], BC.[ProductID], Product.[Code] AS [ProductCode],
+        Product.[LongDescription] AS [ProductDescription], BCP.[WorkCentreID], WC.[Code] AS [WorkCentreCode], BCP.[ShiftID],
+        Shift.[Code] AS [ShiftCode], BCP.[ShiftStartDate], BCP.[BatchDateTime], BCP.[DurationHours], BCP.[Quantity], BCP.[UOMID],
+        UOM.[Code] AS [UOMCode]
+    FROM [FML_BatchCardPlan] BCP
+    LEFT JOIN [FML_BatchCard] BC ON BC.[ID] = BCP.[BatchCardID]
+    LEFT JOIN [Product] ON Product.[ID] = BC.[ProductID]
+    LEFT JOIN [MFG_WorkCentre] WC ON WC.[ID] = BCP.[WorkCentreID]
+    LEFT JOIN [Shift] ON Shift.[ID] = BCP.[ShiftID]
+    LEFT JOIN [Param] UOM ON UOM.[ID] = BCP.[UOMID]) AS [PlanBatchCards] %WhereClause%',
+    '[BatchDateTime], [BatchNumber]', 0, 0, 0, 0, 0, 'The shift schedules of the batch cards that %WhereClause% names', 'Batch card schedules')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
+VALUES ('grdPlanBatchCards', 'ID', '', '', 0, 0),
+       ('grdPlanBatchCards', 'BatchNumber', 'Batch', '', 1, 80),
+       ('grdPlanBatchCards', 'ProductCode', 'Product', '', 2, 90),
+       ('grdPlanBatchCards', 'ProductDescription', 'Description', '', 3, 180),
+       ('grdPlanBatchCards', 'WorkCentreCode', 'Work centre', '', 4, 80),
+       ('grdPlanBatchCards', 'ShiftCode', 'Shift', '', 5, 60),
+       ('grdPlanBatchCards', 'BatchDateTime', 'Start', 'g', 6, 120),
+       ('grdPlanBatchCards', 'DurationHours', 'Hours', 'N2', 7, 60),
+       ('grdPlanBatchCards', 'Quantity', 'Quantity', 'N2', 8, 80),
+       ('grdPlanBatchCards', 'UOMCode', 'Unit', '', 9, 50)
+GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
 -- (issue 17 writes here)
 -- Senders and receivers' names, contacts and notes by language (shared with transport).
@@ -11334,7 +11520,11 @@ CREATE TABLE [SenderReceiver_ML] (
     [Code] NVARCHAR(255) NULL,
     [Name] NVARCHAR(255) NULL,
     [ContactPerson] NVARCHAR(255) NULL,
-    [Notes] NVARCHAR(MAX) NULL
+    [Notes] NVARCHAR(MAX) NULL,
+    [UserDef1] NVARCHAR(255) NULL,
+    [UserDef2] NVARCHAR(255) NULL,
+    [UserDef3] NVARCHAR(255) NULL,
+    [UserDef4] NVARCHAR(255) NULL
 )
 GO
 -- Sales order bulk slips: the codes (@UseCode 1) or descriptions of a slip's delivery runs in one line, joined with ', '.
@@ -11970,6 +12160,18 @@ CREATE TABLE [SalesOrderBulkSlipDelivRun] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [SalesOrderBulkSlipID] INT NOT NULL DEFAULT 0,
     [DeliveryRunID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A stock order line's received batches (shared with warehouse): a despatch docket takes a batch's receipt reference from
+-- the stock order that received it.
+CREATE TABLE [StockOrderBatch] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [StockOrderID] INT NOT NULL DEFAULT 0,
+    [StockOrderLineID] INT NOT NULL DEFAULT 0,
+    [SerialBatch] NVARCHAR(255) NULL,
+    [UseByDate] DATETIME NULL,
+    [MfgDate] DATETIME NULL,
+    [GradeID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Customer orders: bulk pick slips, the log of changed fields, and the shipment details (packages) of an order
@@ -13040,7 +13242,12 @@ BEGIN
         @QtyOrdered, @QtyOrdered * @ConversionQty, @Received, @Received * @ConversionQty, CASE WHEN @IsReceiptAll = 1 THEN @QtyReceived ELSE 0 END)
 END
 GO
--- The purchase request and request line statuses (NumField1 holds ePurchaseRequestStatus, ePurchaseRequestLineStatus).
+-- The purchase request and request line statuses and the request types (NumField1 holds ePurchaseRequestStatus,
+-- ePurchaseRequestLineStatus, ePurchaseRequestType).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_TYPE', 'STK', 'Stock request', 1)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_TYPE', 'SUN', 'Sundry request', 2)
+GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'ENT', 'Entered', 1)
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PURCHASE_REQUEST_STATUS', 'APP', 'Approved', 2)
@@ -13073,6 +13280,10 @@ GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderProduct', 'SELECT [PurchaseOrderLine].[ID], [PurchaseOrderLine].[LineNumber], [PurchaseOrderLine].[PurchaseOrderID], [PurchaseOrderLine].[ProductID], [PurchaseOrderLine].[QtyOrdered], [PurchaseOrderLine].[ProductUOMID], [PurchaseOrderLine].[SOHQtyOrdered], [PurchaseOrderLine].[QtyConfirmed], [PurchaseOrderLine].[SOHQtyConfirmed], [PurchaseOrderLine].[QtyReceived], [PurchaseOrderLine].[SOHQtyReceived], [PurchaseOrderLine].[QtyBackOrder], [PurchaseOrderLine].[OriginalDate], [PurchaseOrderLine].[ShippingDate], [PurchaseOrderLine].[LineStatusID], [PurchaseOrderLine].[ETADate], [PurchaseOrderLine].[PurchaseCategoryID], [PurchaseOrderLine].[CustomerOrderID], [PurchaseOrderLine].[ManufactJobID], [PurchaseOrderLine].[UnitCost], [PurchaseOrderLine].[OrigUnitCost], [PurchaseOrderLine].[Notes], [PurchaseOrderLine].[OrigPurchaseOrderLineID], [PurchaseOrderLine].[LineExtendedCost], [PurchaseOrderLine].[Tax], [PurchaseOrderLine].[ExciseID], [PurchaseOrderLine].[ExciseUnit], [PurchaseOrderLine].[ExciseRate], [PurchaseOrderLine].[LineTotal], [PurchaseOrderLine].[TaxID], [PurchaseOrderLine].[JobExtMovementID], [PurchaseOrderLine].[LocalUnitCost], [PurchaseOrderLine].[LocalExtendedCost], [PurchaseOrderLine].[ManualPrice], [PurchaseOrderLine].[BatchCardID], [PurchaseOrderLine].[PromotionPriceID], [PurchaseOrderLine].[PurchaseRequestLineID], [PurchaseOrderLine].[PromoDiscValue], [PurchaseOrderLine].[CurrentStockOnHand], [PurchaseOrderLine].[ServiceJobID], [PurchaseOrderLine].[LocalLandedUnitCost], [PurchaseOrderLine].[SalesOrderID], [PurchaseOrderLine].[PackageTypeID], [PurchaseOrderLine].[ImportDutyPct], [PurchaseOrderLine].[PurchaseFreightPct], [PurchaseOrderLine].[ImportDutyAmtLocal], [PurchaseOrderLine].[PurchaseFreightAmtLocal], [PurchaseOrderLine].[SpecialPriceFlag], [PurchaseOrderLine].[DiscountAmount], [PurchaseOrderLine].[DiscountPerc], [PurchaseOrderLine].[DiscountedUnitCost], [PurchaseOrderLine].[WarehouseStockOnHand], CASE WHEN [Product].[SundryItem] = 1 OR [Product].[ID] IS NULL THEN [PurchaseOrderLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product].[ShortDescription], '''') AS [ProductShortDesc], '''' AS [ManufactJobCode], [Product].[TraceabilityID], [P_Tax].[NumField1] AS [TaxPercentage], [Product].[NonInventoryItem] AS [NonInventory], [Product].[ProductGroupID], [ProductUOM].[UOMID], [ProductUOM].[ConversionQty] AS [UOMConvQty], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode], [WMS_ProdWH].[BinLocationID] FROM [PurchaseOrderLine] INNER JOIN [PurchaseOrder] ON [PurchaseOrder].[ID] = [PurchaseOrderLine].[PurchaseOrderID] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseOrderLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% LEFT JOIN [Param] AS [P_Tax] ON [P_Tax].[ID] = [PurchaseOrderLine].[TaxID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[WarehouseID] = [PurchaseOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [PurchaseOrder].[PrincipalID] AND [WMS_ProdWH].[ProductID] = [PurchaseOrderLine].[ProductID] WHERE [PurchaseOrderLine].[PurchaseOrderID] = %PurchaseOrderID%', '[PurchaseOrderLine].[ID]', 'Purchase order lines')
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseOrderBatches', 'SELECT [PurchaseOrderBatchDetail].* FROM [PurchaseOrderBatchDetail] WHERE [PurchaseOrderBatchDetail].[PurchaseOrderID] = %PurchaseOrderID% ORDER BY [PurchaseOrderBatchDetail].[PurchaseOrderLineID], [PurchaseOrderBatchDetail].[ID]', '', 'Purchase order batches')
+GO
+-- Stored statement of purchase requests: a request's lines (%IsSundry% 1: the description typed on the line, else the
+-- product's), with their product and unit codes; the caller appends ORDER BY Order_By.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdPurchaseRequestProduct', 'SELECT [PurchaseRequestLine].[ID], [PurchaseRequestLine].[LineNumber], [PurchaseRequestLine].[PurchaseRequestID], [PurchaseRequestLine].[WarehouseID], [PurchaseRequestLine].[ProductID], CASE WHEN %IsSundry% = 1 OR [Product].[ID] IS NULL THEN [PurchaseRequestLine].[ProductDesc] ELSE ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) END AS [ProductDesc], [PurchaseRequestLine].[ProductUOMID], [PurchaseRequestLine].[QtyRequested], [PurchaseRequestLine].[SOHQtyRequested], [PurchaseRequestLine].[QtyApproved], [PurchaseRequestLine].[SOHQtyApproved], [PurchaseRequestLine].[RequiredDate], [PurchaseRequestLine].[ApprovedDate], [PurchaseRequestLine].[ApprovedByID], [PurchaseRequestLine].[LineStatusID], [PurchaseRequestLine].[PurchaseOrderID], [PurchaseRequestLine].[UnitCost], [PurchaseRequestLine].[LineExtendedCost], [PurchaseRequestLine].[TaxID], [PurchaseRequestLine].[Tax], [PurchaseRequestLine].[LineTotal], [PurchaseRequestLine].[Notes], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product].[ShortDescription], '''') AS [ProductShortDesc], ISNULL([P_ProductUOM_ML].[Code], [P_ProductUOM].[Code]) AS [ProductUOMCode] FROM [PurchaseRequestLine] LEFT JOIN [Product] ON [Product].[ID] = [PurchaseRequestLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [PurchaseRequestLine].[ProductUOMID] LEFT JOIN [Param] AS [P_ProductUOM] ON [P_ProductUOM].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [P_ProductUOM_ML] ON [P_ProductUOM_ML].[ParamID] = [P_ProductUOM].[ID] AND [P_ProductUOM_ML].[LanguageID] = %LangID% WHERE [PurchaseRequestLine].[PurchaseRequestID] = %PurchaseRequestID%', '[PurchaseRequestLine].[LineNumber]', 'Purchase request lines')
 GO
 -- Stored statement of sales order templates: a template's lines with the stock of their products (the caller appends ORDER BY Order_By).
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdSalesOrderLines_Template', 'SELECT * FROM ( SELECT [SalesOrderLine_Template].[ID] , [SalesOrderLine_Template].[SalesOrderID] , [SalesOrderLine_Template].[LineNumber] , [SalesOrderLine_Template].[LineTypeID] , [SalesOrderLine_Template].[ProductID] , [SalesOrderLine_Template].[ProductUOMID] , [SalesOrderLine_Template].[QtyOrdered] , [SalesOrderLine_Template].[SOHQtyOrdered] , [SalesOrderLine_Template].[QtyShipped] , [SalesOrderLine_Template].[SOHQtyShipped] , [SalesOrderLine_Template].[BackOrderQty] , [SalesOrderLine_Template].[LineCompleted] , [SalesOrderLine_Template].[UnitCost] , 0 AS [LocalUnitPrice] , [SalesOrderLine_Template].[TaxID] , [SalesOrderLine_Template].[ExciseID] , [SalesOrderLine_Template].[ExciseUnit] , [SalesOrderLine_Template].[ExciseRate] , [SalesOrderLine_Template].[TaxRate] , [SalesOrderLine_Template].[Tax] , [SalesOrderLine_Template].[LineTotal] , [SalesOrderLine_Template].[LineExtension] , 0 AS [LocalLineExtension] , [SalesOrderLine_Template].[Comment] , [SalesOrderLine_Template].[Tint] , [SalesOrderLine_Template].[InvoiceLineID] , [SalesOrderLine_Template].[ConsolidPickingSlipID] , [SalesOrderLine_Template].[SOHQuantity] , [SalesOrderLine_Template].[DiscPercentage] , [SalesOrderLine_Template].[DiscountAmount] , [SalesOrderLine_Template].[UnitPrice] , [SalesOrderLine_Template].[DespatchDate] , [SalesOrderLine_Template].[ManualPrice] , [SalesOrderLine_Template].[CataloguePrice] , 0 AS VoucherID , SalesOrder_Template.WarehouseID AS WarehouseID , 0 AS ConsignmentID , 0 AS OrigSalesOrderLineID , CASE WHEN Product.SundryItem = 1 THEN [SalesOrderLine_Template].[ProductDesc] ELSE ISNULL(Product_ML.LongDescription, Product.LongDescription) END AS ProductDesc , [SalesOrderLine_Template].[ProductID] AS [OrigProductID] , [SalesorderLine_Template].[PromotionPriceID] , [SalesorderLine_Template].[UnitPriceDiscPerc] , [SalesOrderLine_Template].[KiloPriced] , [SalesOrderLine_Template].[TotalWeightEntered] , [SalesOrderLine_Template].[PricingEffectiveID] , [SalesOrderLine_Template].[OnCostFreight] , [SalesOrderLine_Template].[TotalWeight] , [SalesOrderLine_Template].[TotalVolume] , [SalesOrderLine_Template].[SystemPrice] , [SalesOrderLine_Template].[PromoDiscValue] , [SalesOrderLine_Template].[ManualCost] , '''' as ColorRow , 0 AS ProductCostProvisionalFlag , 0 AS NonInventory , 0 AS PurchaseOrderLineID , '''' AS PurchaseOrderNo , [Product].[KiloPriced] as ProductKiloPriced , [Product].[AlwaysPackaged] , [Product].[PackSize] , [Product].[NonInventoryItem] AS NonInventoryItem , [Product].[ProductGroupID] , [Product].[ProductStyleID] , [Product].[Code] AS [ProductCode] , [ProductUOMParam].[Code] AS [ProductUOMCode] , [TaxParam].[Code] AS [TaxCode] , [Excise].[Code] AS [ExciseCode] , [Product].[TraceabilityID] , ISNULL([Product].[SundryItem], 0) AS SundryItem , [ProductUOM].[ConversionQty] AS UOMConvQty , [SalesOrderLine_Template].[QtyOrdered] AS [OrigQtyOrdered] , [SalesOrderLine_Template].[DespatchDate] AS [OrigDespatchDate] , [SalesOrderLine_Template].[QtyShipped] AS [OrigQtyShipped] , [SalesOrderLine_Template].[UnitPrice] AS [OrigUnitPrice] , [SalesOrderLine_Template].[ManualPrice] AS [OrigManualPrice] , [SalesOrderLine_Template].[ProductUOMID] AS [OrigProductUOMID] , [SalesOrderLine_Template].[DiscPercentage] AS [OrigDiscPercentage] , CASE WHEN SalesOrder_Template.IsCreditNote = 1 THEN 0 ELSE [SalesOrderLine_Template].[SOHQuantity] END AS [OrigSOHQuantity] , WMS_ProdWH.BinLocationID , [WMS_ProdWH].[SOHQty] - [WMS_ProdWH].[CommittedQty] - [WMS_ProdWH].[MFGCommittedQty] - [WMS_ProdWH].[StocktakeQty] AS AvailQty, [WMS_ProdWH].[SOHQty] AS StockSOHQty , [WMS_ProdWH].[OnOrderQty] + [WMS_ProdWH].[MFGOnOrderQty] AS StockOnOrderQty , [WMS_ProdWH].[CommittedQty] + [WMS_ProdWH].[MFGCommittedQty] AS StockCommittedQty , [WMS_ProdWH].[StocktakeQty] , [WMS_ProdWH].[MinOrderQty] , [WMS_ProdWH].[OrderMultiple] , CAST(0 AS BigInt) AS ProdWHBatchBinID , CASE WHEN [SalesOrderLine_Template].[QtyShipped] >= 0 THEN 1 ELSE 0 END AS DebitLine , 0 AS LitreUOMID , 0 AS LitreConversionQty , CASE WHEN [SalesOrderLine_Template].[ManualPrice] = 1 THEN [SalesOrderLine_Template].[UnitPrice] * (1 + ([SalesOrderLine_Template].[TaxRate] / 100)) ELSE 0.00 END AS UnitPriceInclTax , ProductUOM.UOMID AS ParamUOMID , ProductUOM_SOH.ID AS SOHProductUOMID , [ProductUOMParam_SOH].[Code] AS [SOHProductUOMCode] , CustProd.ProductCode AS [CustProdCode] , CustProd.ProductDescription AS [CustProdDesc] , 0 AS RequiresDelivery , '''' AS RequiresDeliveryDesc FROM [SalesOrderLine_Template] LEFT JOIN [SalesOrder_Template] ON SalesOrder_Template.ID = SalesOrderLine_Template.SalesOrderID LEFT JOIN [WMS_ProdWH] ON (WMS_ProdWH.WarehouseID = SalesOrder_Template.WarehouseID AND WMS_ProdWH.ProductID = SalesOrderLine_Template.ProductID AND WMS_ProdWH.PrincipalID = -1 ) LEFT JOIN [Product] ON [Product].[ID] = [SalesOrderLine_Template].[ProductID] LEFT JOIN [Product_ML] ON ([Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% ) LEFT JOIN [ProdAltUOM] AS [ProductUOM] ON [ProductUOM].[ID] = [SalesOrderLine_Template].[ProductUOMID] LEFT JOIN [Param] AS [ProductUOMParam] ON [ProductUOMParam].[ID] = [ProductUOM].[UOMID] LEFT JOIN [Param_ML] AS [ProductUOMParam_ML] ON ([ProductUOMParam_ML].[ParamID] = [ProductUOMParam].[ID] AND [ProductUOMParam_ML].[LanguageID] = %LangID% ) LEFT JOIN [ProdAltUOM] AS [ProductUOM_SOH] ON [ProductUOM_SOH].[ProductID] = [Product].[ID] AND [ProductUOM_SOH].[UOMID] = [Product].[SOH_UOMID] LEFT JOIN [Param] AS [ProductUOMParam_SOH] ON [ProductUOMParam_SOH].[ID] = [ProductUOM_SOH].[UOMID] LEFT JOIN [Param_ML] AS [ProductUOMParam_SOH_ML] ON ([ProductUOMParam_SOH_ML].[ParamID] = [ProductUOMParam_SOH].[ID] AND [ProductUOMParam_SOH_ML].[LanguageID] = %LangID% ) LEFT JOIN [Param] AS [TaxParam] ON [TaxParam].[ID] = [SalesOrderLine_Template].[TaxID] LEFT JOIN [Param_ML] AS [TaxParam_ML] ON ([TaxParam_ML].[ParamID] = [TaxParam].[ID] AND [TaxParam_ML].[LanguageID] = %LangID% ) LEFT JOIN [Param] AS [Excise] ON [Excise].[ID] = [SalesOrderLine_Template].[ExciseID] LEFT JOIN [Param_ML] AS [Excise_ML] ON ([Excise_ML].[ParamID] = [Excise].[ID] AND [Excise_ML].[LanguageID] = %LangID% ) LEFT JOIN [WMS_CustomerProduct] AS [CustProd] ON ( [CustProd].[ProductID] = [Product].[ID] AND [CustProd].[Active] = 1 AND [CustProd].[CustomerID] = SalesOrder_Template.CustomerID ) ) AS [SalesOrderLine_Template] WHERE [SalesOrderID] = %SalesOrderID%', '[LineNumber], [ID]', 'Sales order template lines')
@@ -13775,9 +13986,9 @@ CREATE TABLE [SyncLogStatus] (
     [SyncStatus] INT NOT NULL DEFAULT 0,
     [LastPostSyncGUID] UNIQUEIDENTIFIER NULL,
     [SyncConfigID] INT NOT NULL DEFAULT 0,
-    [SyncRequestDateTime] DATETIME NULL,
-    [LastGetSyncDateTime] DATETIME NULL,
-    [LastPostSyncDateTime] DATETIME NULL,
+    [SyncRequestDateTime] DATETIMEOFFSET NULL,
+    [LastGetSyncDateTime] DATETIMEOFFSET NULL,
+    [LastPostSyncDateTime] DATETIMEOFFSET NULL,
     [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
@@ -14007,7 +14218,7 @@ CREATE TABLE [SysData] (
     [GUID] UNIQUEIDENTIFIER NULL
 )
 GO
--- Errors logged by the programs (cls_Error), and users' saved grid layouts (clsGridLayouts, which numbers its own rows).
+-- Errors logged by the programs (cls_Error), and users' saved grid layouts (clsGridLayouts: a new row takes its ID from the identity).
 CREATE TABLE [ErrorLog] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [UserID] INT NOT NULL DEFAULT 0,
@@ -14018,7 +14229,7 @@ CREATE TABLE [ErrorLog] (
 )
 GO
 CREATE TABLE [GridLayouts] (
-    [ID] INT NOT NULL PRIMARY KEY,
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [UniqueViewName] NVARCHAR(255) NULL,
     [Layout] NVARCHAR(MAX) NULL,
     [UserCode] NVARCHAR(255) NULL,
@@ -14113,6 +14324,56 @@ INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWid
     ('frmClientPreferencesListing', 'Code', 'Code', 1, 120, 1),
     ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
     ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
+GO
+-- Package labels printed on a production line and imported against their batch card (clsPackageDetailImport:
+-- DocumentType 1 a batch card, ImportStatus 1 imported and waiting, 0 undone).
+CREATE TABLE [WMS_PackageDetailImport] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [FinishedGoodID] INT NOT NULL DEFAULT 0,
+    [LineID] INT NOT NULL DEFAULT 0,
+    [SSCC] NVARCHAR(50) NULL,
+    [ProductCode] NVARCHAR(50) NULL,
+    [ManufacturingDate] DATETIME NULL,
+    [UseByDate] DATETIME NULL,
+    [SerialBatch] NVARCHAR(50) NULL,
+    [Quantity] FLOAT NOT NULL DEFAULT 0,
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [DateTimePrinted] DATETIME NULL,
+    [DocumentID] INT NOT NULL DEFAULT 0,
+    [DocumentType] INT NOT NULL DEFAULT 0,
+    [ImportStatus] INT NOT NULL DEFAULT 0
+)
+GO
+-- The batch card preferences that the package label import reads (clsDefaultValueVar "BATCH_CARD"): the work
+-- centre whose batch cards take their labels from the import (AUTO_IMPORT_WORKCENTRE, its DefaultID the work centre).
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'BATCH_CARD', 'Batch cards')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'AUTO_IMPORT_WORKCENTRE', 'The work centre whose package labels are imported')
+GO
+CREATE TABLE [SenderReceiverDefault] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [SenderID] INT NOT NULL DEFAULT 0,
+    [ReceiverID] INT NOT NULL DEFAULT 0,
+    [DebtorID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [ApplyConMinimumFlag] INT NOT NULL DEFAULT 0,
+    [DoNotApplyConMinimumFlag] INT NOT NULL DEFAULT 0,
+    [ApplyHandUnloadFlag] INT NOT NULL DEFAULT 0,
+    [DoNotApplyHandUnloadFlag] INT NOT NULL DEFAULT 0,
+    [MandatoryWeightFlag] INT NOT NULL DEFAULT 0,
+    [MandatoryCubicFlag] INT NOT NULL DEFAULT 0,
+    [ConsolidateInwardConsignments] INT NOT NULL DEFAULT 0,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
+-- A warehouse's aisles (clsBinLocationByAisle, which appends " WHERE Aisle = n [AND WarehouseID = w]" or
+-- " WHERE WarehouseID = w"): each aisle of the bin locations once, with its letter (aisle 1 is A).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('frmBinLocationsbyAisleListbox',
+    'SELECT * FROM (SELECT DISTINCT B.[WarehouseID], B.[Aisle], CHAR(64 + B.[Aisle]) AS [AlphaAisleCode] FROM [WMS_BinLocation] B WHERE B.[Aisle] BETWEEN 1 AND 26) AS [Aisles]',
+    'Aisles')
 GO
 -- Where an import template's column goes straight into a pricing table (clsImport: a template field's NumField9,
 -- and NumField8 for quantity break pricing codes, name one of these by ID; CreateTemplateFromPricingCode finds

@@ -11,15 +11,15 @@ Public Class MasterBatchTests
 
     ''' <summary>
     ''' A master batch of 300 PAINT in two batch cards of 200 and 100, numbered M0001 and B0001..,
-    ''' entered, made by the PAINT formula's procedure on work centre MIX1; sets lResin.
+    ''' entered (or forecast), made by the PAINT formula's procedure on work centre MIX1; sets lResin.
     ''' </summary>
-    Private Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long, Optional lShiftID As Long = 0) As cls_FML_MasterBatch
+    Private Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long, Optional lShiftID As Long = 0, Optional bForecast As Boolean = False) As cls_FML_MasterBatch
         TestDatabase.AddAutoNumber(typConnection, "MASTER_BATCH", "FML_MasterBatch", "BatchNumber", "M")
         TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
         lResin = SeedProduct(typConnection, "RESIN")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
-        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
+        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(If(bForecast, eBatchCardStatus.Forecast, eBatchCardStatus.Entered), typConnection))
         Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
         Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
         Dim typProcedure As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2}
@@ -31,7 +31,7 @@ Public Class MasterBatchTests
         Dim typFMWorkCentre As New cls_FML_FMWorkCentre With {.FormulaID = typFormula.ID, .WorkCentreID = typCentre.ID, .IsDefault = YesNoType.Yes}
         Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(typFMWorkCentre, typConnection))
         Dim typMaster As New cls_FML_MasterBatch With {.ProductID = lPaint, .Quantity = 300, .ScheduleStartDate = #2/1/2027#, .ScheduleDueDate = #2/5/2027#, .Notes = "For the spring range",
-                                                       .StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Entered, ManageParameters.ReturnTypes.NumField1)}
+                                                       .StatusID = clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", If(bForecast, eMasterBatchStatus.Forecast, eMasterBatchStatus.Entered), ManageParameters.ReturnTypes.NumField1)}
         Dim arrCards As New List(Of cls_FML_BatchCard)
         For Each decQuantity As Decimal In {200D, 100D}
             Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = decQuantity, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #2/1/2027#, .EnteredDate = #1/20/2027#,
@@ -108,8 +108,30 @@ Public Class MasterBatchTests
     End Sub
 
     <Fact>
-    Public Sub MasterBatchIsScheduledOntoItsWorkCentresShifts()
+    Public Sub ConfirmedForecastMasterBatchIsScheduledAndCommitsItsMaterials()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = NewMasterBatch(typConnection, lResin, bForecast:=True)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+
+        Assert.True(clsMasterBatch.ConfirmMasterBatch(typMaster.ID, typConnection))
+
+        Dim typRead As cls_FML_MasterBatch = clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection, True)
+        Assert.Equal(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Scheduled, ManageParameters.ReturnTypes.NumField1), typRead.StatusID)
+        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
+        Assert.All(typRead.BatchLines, Sub(c) Assert.Equal(lEnteredID, c.StatusID))
+        ' The resin of both cards (100 + 50) is committed in earnest now, no longer as forecast.
+        Dim rowStock As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [FcstMFGCommittedQty], [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)
+        Assert.Equal(0D, CDec(rowStock("FcstMFGCommittedQty")))
+        Assert.Equal(150D, CDec(rowStock("MFGCommittedQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' Only a forecast is confirmed.
+        Assert.False(clsMasterBatch.ConfirmMasterBatch(typMaster.ID, typConnection))
+        Assert.EndsWith("clsMasterBatch_5", typConnection.chlHandler.GetMessageHistory().Trim)
+    End Sub
+
+    ''' <summary>A master batch (NewMasterBatch) whose work centre works a day shift DAY, 8:00-16:30 Monday to Friday, scheduled from Monday 1 February 2027.</summary>
+    Private Shared Function ScheduledMasterBatch(typConnection As clsConnectionVars) As cls_FML_MasterBatch
         Dim typShift As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 8:00:00 AM#, .EndTime = #1/1/1900 4:30:00 PM#, .BreakMinutes = 30, .Active = YesNoType.Yes,
             .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
         Assert.True(clsShift.InsertShift(typShift, typConnection))
@@ -122,6 +144,14 @@ Public Class MasterBatchTests
         typPlanner.DatePossibleStart = #2/1/2027#
 
         Assert.True(typPlanner.AllocateMasterBatchSchedule(typConnection))
+        Return typMaster
+    End Function
+
+    <Fact>
+    Public Sub MasterBatchIsScheduledOntoItsWorkCentresShifts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Dim typMaster As cls_FML_MasterBatch = ScheduledMasterBatch(typConnection)
 
         ' 300 at 100 an hour: three hours on Monday's shift, from 8:00.
         Dim dtPlans As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [BatchCardID], [BatchDateTime], [DurationHours], [Quantity] FROM [FML_BatchCardPlan] ORDER BY [BatchDateTime]").Tables(0)
@@ -130,6 +160,28 @@ Public Class MasterBatchTests
         Assert.Equal(3.0, dtPlans.Rows.Cast(Of DataRow).Sum(Function(r) CDbl(r("DurationHours"))), 3)
         Assert.Equal(#2/1/2027 8:00:00 AM#, CDate(dtPlans.Rows(0)("BatchDateTime")))
         Assert.Equal(#2/1/2027 8:00:00 AM#, clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection).ScheduleStartDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub MasterBatchSchedulesAreListedInTheirGrid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typMaster As cls_FML_MasterBatch = ScheduledMasterBatch(typConnection)
+
+        Using grdSchedules As New ICSGrid.XtraDBGrid
+            Assert.True(clsMasterBatchPlanning.LoadMasterBatchScheduleToGrid(typMaster.ID, grdSchedules, typConnection))
+
+            Dim dtvRows As DataView = CType(grdSchedules.DataSource, DataView)
+            Assert.Equal(2, dtvRows.Count)
+            Dim arrCards As String() = typConnection.dbcConnector.GetDataSet("SELECT [BatchNumber] FROM [FML_BatchCard] WHERE [MasterBatchID] = " & typMaster.ID & " ORDER BY [BatchNumber]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray
+            Assert.Equal(arrCards, dtvRows.Cast(Of DataRowView).Select(Function(r) r("BatchNumber").ToString).OrderBy(Function(s) s).ToArray)
+            Assert.All(dtvRows.Cast(Of DataRowView), Sub(r)
+                                                          Assert.Equal("PAINT", r("ProductCode").ToString)
+                                                          Assert.Equal("MIX1", r("WorkCentreCode").ToString)
+                                                          Assert.Equal("DAY", r("ShiftCode").ToString)
+                                                      End Sub)
+            Assert.Equal(#2/1/2027 8:00:00 AM#, CDate(dtvRows(0)("BatchDateTime")))
+        End Using
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -1,4 +1,4 @@
-''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, and requests gathered into orders, on the stand-in database.</summary>
+''' <summary>What a purchase order carries beside its lines: instructions, shipping details, cost details and their templates, cost updates, requests gathered into orders, completed, reversed and read back with their lines, the product cost a receipt averages, and a purchase credit's invoice printed to a PDF, on the stand-in database.</summary>
 Public Class PurchaseOrderDetailsTests
 
     ''' <summary>Runs SQL with parameters and returns the new row's ID.</summary>
@@ -110,6 +110,147 @@ Public Class PurchaseOrderDetailsTests
         Assert.True(clsPurchaseRequestToOrder.DeletePurchaseRequestToOrder(typGather.ID, typConnection))
         Assert.Equal(0L, clsPurchaseRequestToOrder.GetPurchaseRequestToOrder(typGather.ID, typConnection).ID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>An approved sundry request for warehouse 1 with two approved lines (gloves, goggles), saved (numbered PR); returns the request.</summary>
+    Private Shared Function SaveApprovedRequest(ByVal typConnection As clsConnectionVars) As cls_PurchaseRequest
+        Dim lApprovedID As Long = CLng(clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop", .RequestDate = Today, ._IsSundry = True, .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"},
+                                                        .StatusID = CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID))}
+        typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves", .QtyRequested = 12, .QtyApproved = 12, .LineStatusID = lApprovedID, .WarehouseID = 1},
+                                           New cls_PurchaseRequestLine With {.LineNumber = "2", .ProductDesc = "Goggles", .QtyRequested = 2, .QtyApproved = 2, .LineStatusID = lApprovedID, .WarehouseID = 1}}
+        Assert.NotEqual("", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        Return typRequest
+    End Function
+
+    <Fact>
+    Public Sub ApprovedRequestIsReversedToEnteredUntilALineIsOrdered()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
+        Dim typRequest As cls_PurchaseRequest = SaveApprovedRequest(typConnection)
+        Dim sEnteredLine As String = clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
+
+        Assert.True(clsPurchaseRequest.ReversePurchaseRequest(typRequest.ID, typConnection))
+
+        Dim typRead As cls_PurchaseRequest = clsPurchaseRequest.GetPurchaseRequestDetails(typRequest.ID, typConnection)
+        Assert.Equal(ePurchaseRequestStatus.Entered, clsPurchaseRequestVar.GetStatusEnumValue(typRead.StatusID, typConnection))
+        Assert.All(typRead.PurchaseRequestLines, Sub(l) Assert.Equal(CLng(sEnteredLine), l.LineStatusID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' Approved again, with one line ordered: it is no longer reversed.
+        Dim typOrdered As cls_PurchaseRequest = SaveApprovedRequest(typConnection)
+        Assert.True(clsPurchaseRequestLine.CompleteLine(clsPurchaseRequest.GetPurchaseRequestDetails(typOrdered.ID, typConnection).PurchaseRequestLines(0).ID, 70, False, typConnection))
+        Assert.False(clsPurchaseRequest.ReversePurchaseRequest(typOrdered.ID, typConnection))
+        Assert.Equal(ePurchaseRequestStatus.Approved, clsPurchaseRequestVar.GetStatusEnumValue(clsPurchaseRequest.GetPurchaseRequest(typOrdered.ID, typConnection).StatusID, typConnection))
+    End Sub
+
+    <Fact>
+    Public Sub RequestIsCompletedWhenItsLastOpenLineIsOrderedAndReadBackWithItsLines()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
+        Dim typRequest As cls_PurchaseRequest = SaveApprovedRequest(typConnection)
+        Dim lstLineIDs As List(Of Long) = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [PurchaseRequestLine] ORDER BY [LineNumber]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToList()
+
+        ' The goggles come from warehouse 2; the gloves are ordered first and the request stays open.
+        Assert.True(clsPurchaseRequestLine.ChangeWarehouse(lstLineIDs(1), 2, typConnection))
+        Assert.True(clsPurchaseRequestLine.CompleteLine(lstLineIDs(0), 70, False, typConnection))
+        Assert.Equal(ePurchaseRequestStatus.Approved, clsPurchaseRequestVar.GetStatusEnumValue(clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection).StatusID, typConnection))
+        Assert.True(clsPurchaseRequestLine.CompleteLine(lstLineIDs(1), 71, False, typConnection))
+
+        Assert.Equal(ePurchaseRequestLineStatus.Completed, clsPurchaseRequestLine.GetMaxLineStatus(typRequest.ID, typConnection))
+        Dim typRead As cls_PurchaseRequest = clsPurchaseRequest.GetPurchaseRequestDetails(typRequest.ID, typConnection)
+        Assert.Equal(CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID)), typRead.StatusID)
+        Assert.Equal({"Gloves", "Goggles"}, typRead.PurchaseRequestLines.Select(Function(l) l.ProductDesc).ToArray())
+        Assert.Equal(71L, typRead.PurchaseRequestLines(1).PurchaseOrderID)
+        Assert.Equal(2L, typRead.PurchaseRequestLines(1).WarehouseID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseCreditInvoicePrintsToPdf()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
+        Dim lCreditID As Long = Insert(typConnection, "INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [Reference], [CreditDate]) VALUES ('PC0001', 7, 1, 'Damaged', @Date)", New Hashtable From {{"@Date", New Date(2026, 9, 1)}})
+        Assert.True(clsPurchaseCreditLine.InsertPurchaseCreditLine(New cls_PurchaseCreditLine With {.LineNumber = "1", .PurchaseCreditID = lCreditID, .ProductID = lProductID, .ProductUOMID = lUOMID, .QtyCredited = 2, .SOHQtyCredited = 24, .UnitCost = 2.5, .LineExtendedCost = 5, .LineTotal = 5}, typConnection))
+        Dim colSections As New Dictionary(Of String, String) From {
+            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Credit %CreditNo%</LABEL></HEADER>"},
+            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product%</LABEL>"},
+            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
+            {"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}}
+        For Each kvp In colSections
+            Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES ('PURCHASE_CREDIT_INVOICE_PRINT_FORMAT', @Code, @Code, @Section, 10, 297, 1, GETDATE())",
+                   New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}})
+        Next
+        Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(sFolder)
+        ' The credit's invoice (the credit in its NumField1) with its one line.
+        Dim lInvoiceID As Long = Insert(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([CustID], [NumField1], [DateField1]) VALUES (7, @CreditID, @Date)", New Hashtable From {{"@CreditID", lCreditID}, {"@Date", Today}})
+        Insert(typConnection, "INSERT INTO [FMS_InvoiceLines] ([InvoiceHeaderID], [NumField4]) VALUES (@InvoiceID, 2)", New Hashtable From {{"@InvoiceID", lInvoiceID}})
+
+        Assert.True(clsDebtorInvoicePrinting.PurchaseCreditInvoice.PrintInvoicePDF(lInvoiceID, sFolder, "PC0001.pdf", typConnection))
+
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "PC0001.pdf"), 0, 4))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>
+    ''' The purchase order classes keep the inventory and purchasing preferences and the cost update methods in
+    ''' Shared fields, loaded once from the first database a process uses; each test has a database of its own.
+    ''' </summary>
+    Private Shared Sub ForgetPreferencesOfEarlierDatabases()
+        For Each typField As Reflection.FieldInfo In {GetType(clsPurchaseOrder).GetField("_typINVDefaults", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
+                                                     GetType(clsPurchaseOrder).GetField("_typPODefaults", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
+                                                     GetType(clsPurchaseOrderLine).GetField("_typProdPricingDefault", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
+                                                     GetType(clsCostUpdateMethodVar).GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)}
+            typField.SetValue(Nothing, Nothing)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptAveragesTheProductCostWithTheStockAlreadyHeldAndRevaluesOtherWarehouses()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ForgetPreferencesOfEarlierDatabases()
+        Try
+            PurchasingTests.SeedOrderNumbering(typConnection)
+            Dim lProductID As Long
+            Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
+            ' Costs are averaged on receipt (INVENTORY_PRICING's BUY_COST_UPDATE_METHOD).
+            Dim lAverageID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('COST_UPDATE_METHOD', 'AVG', 'Average', @Method)", New Hashtable From {{"@Method", CInt(eCostUpdateMethod.Average)}})
+            ProductTests.AddPreference(typConnection, "INVENTORY_PRICING", "BUY_COST_UPDATE_METHOD", lAverageID)
+            ' 24 units at 2.00 in the receiving warehouse 1 and 12 in warehouse 2.
+            Insert(typConnection, "INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @Date, 2)", New Hashtable From {{"@ProductID", lProductID}, {"@Date", Today.AddDays(-30)}})
+            Insert(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (0, @ProductID, 1, 24), (0, @ProductID, 2, 12)", New Hashtable From {{"@ProductID", lProductID}})
+            Dim typOrder As cls_PurchaseOrder = PurchasingTests.NewOrder(typConnection, lProductID, lUOMID)
+            Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+
+            ' 3 cartons of 12 arrive at 30.00 a carton: 36 units for 90.00.
+            typOrder._OrigStatusID = typOrder.StatusID
+            typOrder.StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection))
+            typOrder._IsReceipt = True
+            typOrder.ReceiptDate = Today
+            With typOrder.PurchaseOrderLines(0)
+                .UnitCost = 30
+                .LineExtendedCost = 90
+                .LocalExtendedCost = 90
+                .QtyReceived = 3
+            End With
+            typOrder.SubTotal = 90
+            typOrder.LocalSubTotal = 90
+
+            Assert.True(clsPurchaseOrder.UpdatePurchaseOrder(typOrder, False, typConnection))
+
+            ' (36 units held at 2.00 + 90.00) over 72 units.
+            Assert.Equal(2.25D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CostPrice] FROM [Product] WHERE [ID] = @ID", New Hashtable From {{"@ID", lProductID}}).Tables(0).Rows(0)(0)))
+            Assert.Equal(2.25D, Pricing.clsProductCost.GetProductCost(Today, lProductID, typConnection.chlHandler, typConnection.prmParameters).CostPrice)
+            Dim rowRevalue As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [WarehouseID], [SOHQty], [PrevCostPrice], [NewCostPrice] FROM [WMS_StockRevaluation] WHERE [PurchaseOrderID] = @ID", New Hashtable From {{"@ID", typOrder.ID}}).Tables(0).Rows.Cast(Of DataRow).Single()
+            Assert.Equal(2, CInt(rowRevalue("WarehouseID")))
+            Assert.Equal(12D, CDec(rowRevalue("SOHQty")))
+            Assert.Equal(2D, CDec(rowRevalue("PrevCostPrice")))
+            Assert.Equal(2.25D, CDec(rowRevalue("NewCostPrice")))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetPreferencesOfEarlierDatabases()
+        End Try
     End Sub
 
 End Class
