@@ -96,6 +96,7 @@ Friend Module TSqlBatch
     ''' <summary>Words that start a cursor's statement where a cursor's name follows them.</summary>
     Private ReadOnly _CursorWords As String() = {"OPEN", "CLOSE", "DEALLOCATE"}
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
+    Private ReadOnly _rgxSlashDate As New Text.RegularExpressions.Regex("^'\d{4}/\d{2}/\d{2}( \d{2}:\d{2}(:\d{2})?)?'$")
     Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
     Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
     ''' <summary>SQL Server's own @@ functions; any other @@name is a variable of the batch.</summary>
@@ -943,6 +944,10 @@ Friend Module TSqlBatch
                 ' '2024-01-31T10:00:00.000': SQL Server reads it as a date; SQLite compares dates as
                 ' text, so it takes the form GETDATE and the parameters give, with a space.
                 lst(i) = New Token(TokenKind.Text, tok.Text.Replace("T", " "))
+            ElseIf tok.Kind = TokenKind.Text AndAlso _rgxSlashDate.IsMatch(tok.Text) Then
+                ' '2026/03/02 10:00:00' (Format(..., "yyyy/MM/dd HH:mm:ss")): SQL Server reads it as a date too; as text,
+                ' its / sorts after the - of the dates kept, so it takes their form (TSqlDates.DateFormat).
+                lst(i) = New Token(TokenKind.Text, "'" & DateTime.Parse(tok.Text.Trim("'"c), Globalization.CultureInfo.InvariantCulture).ToString(TSqlDates.DateFormat, Globalization.CultureInfo.InvariantCulture) & "'")
             ElseIf tok.Kind = TokenKind.Word AndAlso tok.Text.StartsWith("#") Then
                 ' #T: a temporary table, which SQLite finds by its name before the database's own.
                 lst(i) = New Token(TokenKind.Name, "[" & tok.Text & "]")

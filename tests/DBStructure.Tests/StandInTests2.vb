@@ -175,4 +175,28 @@ Public Class StandInTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AutoCompleteRequestsCompletionOfOverdueJobsOnly()
+        ' MFGJobAutoCompleteJobs: ScheduledFinishDate <= '2026/03/02 10:00:00' (Format(Now, "yyyy/MM/dd HH:mm:ss")), which
+        ' SQL Server reads as a date: the job due an hour ago is asked to complete, the one due in an hour is not.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colJobs As New Hashtable From {{"@Overdue", Date.Now.AddHours(-1)}, {"@Due", Date.Now.AddHours(1)}}
+        With typConnection.dbcConnector
+            ' The job statuses, found by their Value: 5 is completed.
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MFG_JOB_STATUS', 'COMPLETED', 'Completed', '5')"))
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MFG_JOB_STATUS', 'RELEASED', 'Released', '3')"))
+            colJobs("@ReleasedID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [MFG_WorkCentre] ([Code], [IsAutoComplete]) VALUES ('PACK', 1)"))
+            colJobs("@WorkCentreID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [MFG_Job] ([JobNumber], [WorkCentreID], [StatusID], [ScheduledFinishDate]) VALUES ('J1', @WorkCentreID, @ReleasedID, @Overdue)", colJobs))
+            Assert.True(.ExecSQL("INSERT INTO [MFG_Job] ([JobNumber], [WorkCentreID], [StatusID], [ScheduledFinishDate]) VALUES ('J2', @WorkCentreID, @ReleasedID, @Due)", colJobs))
+        End With
+
+        Call New clsMFGJob(typConnection).MFGJobAutoCompleteJobs(typConnection)
+
+        Dim dtbJobs As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [JobNumber], [RequestCompletion] FROM [MFG_Job] ORDER BY [JobNumber]")
+        Assert.Equal("J1 1;J2 0", String.Join(";", dtbJobs.Rows.Cast(Of DataRow).Select(Function(r) r(0) & " " & r(1))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
