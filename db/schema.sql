@@ -6152,7 +6152,20 @@ CREATE TABLE [TMS_ConsignmentTemplateLine] (
     [DG_UOMID] INT NOT NULL DEFAULT 0,
     [FreightTypeID] INT NOT NULL DEFAULT 0,
     [DGFreightFlag] INT NOT NULL DEFAULT 0,
-    [UOMID] INT NOT NULL DEFAULT 0
+    [UOMID] INT NOT NULL DEFAULT 0,
+    [CubicWeight] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [CommodityDetailDesc] NVARCHAR(MAX) NULL,
+    [CalcDescription] NVARCHAR(MAX) NULL,
+    [PricedOK] INT NOT NULL DEFAULT 0,
+    [ConsignmentChildID] INT NOT NULL DEFAULT 0,
+    [StartAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [EndAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [NetAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [Density] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [ProdAltUOMID] INT NOT NULL DEFAULT 0,
+    [PackageTypeID] INT NOT NULL DEFAULT 0,
+    [ManualPrice] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [UseManualPrice] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [TMS_ConsignmentTemplateExtraCharges] (
@@ -6172,7 +6185,8 @@ CREATE TABLE [TMS_ConsignmentTemplateExtraCharges] (
     [GLAccountID] INT NOT NULL DEFAULT 0,
     [AutoPopulated] INT NOT NULL DEFAULT 0,
     [AutoPopulatedByContext] INT NOT NULL DEFAULT 0,
-    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0
+    [AutoPopulatedLinkID] INT NOT NULL DEFAULT 0,
+    [ConsignmentContainerID] INT NOT NULL DEFAULT 0
 )
 GO
 -- Containers and where each one is.
@@ -9762,10 +9776,10 @@ CREATE TABLE [WMS_ServiceCreditLine] (
     [ChargeTypeID] INT NOT NULL DEFAULT 0,
     [ProductGroupID] INT NOT NULL DEFAULT 0,
     [ChargeQuantity] FLOAT NOT NULL DEFAULT 0,
-    [ChargeRate] FLOAT NOT NULL DEFAULT 0,
+    [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [UOMID] INT NOT NULL DEFAULT 0,
     [TaxID] INT NOT NULL DEFAULT 0,
-    [LineTotal] FLOAT NOT NULL DEFAULT 0,
+    [LineTotal] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [Tax] FLOAT NOT NULL DEFAULT 0,
     [ServiceCreditID] INT NOT NULL DEFAULT 0,
     [ChargeZoneID] INT NOT NULL DEFAULT 0,
