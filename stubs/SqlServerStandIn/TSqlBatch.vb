@@ -96,6 +96,7 @@ Friend Module TSqlBatch
     ''' <summary>Words that start a cursor's statement where a cursor's name follows them.</summary>
     Private ReadOnly _CursorWords As String() = {"OPEN", "CLOSE", "DEALLOCATE"}
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
+    Private ReadOnly _rgxSlashDate As New Text.RegularExpressions.Regex("^'\d{4}/\d{2}/\d{2}( \d{2}:\d{2}(:\d{2})?)?'$")
     Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
     Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
     ''' <summary>SQL Server's own @@ functions; any other @@name is a variable of the batch.</summary>
@@ -943,6 +944,10 @@ Friend Module TSqlBatch
                 ' '2024-01-31T10:00:00.000': SQL Server reads it as a date; SQLite compares dates as
                 ' text, so it takes the form GETDATE and the parameters give, with a space.
                 lst(i) = New Token(TokenKind.Text, tok.Text.Replace("T", " "))
+            ElseIf tok.Kind = TokenKind.Text AndAlso _rgxSlashDate.IsMatch(tok.Text) Then
+                ' '2026/03/02 10:00:00' (Format(..., "yyyy/MM/dd HH:mm:ss")): SQL Server reads it as a date too; as text,
+                ' its / sorts after the - of the dates kept, so it takes their form (TSqlDates.DateFormat).
+                lst(i) = New Token(TokenKind.Text, "'" & DateTime.Parse(tok.Text.Trim("'"c), Globalization.CultureInfo.InvariantCulture).ToString(TSqlDates.DateFormat, Globalization.CultureInfo.InvariantCulture) & "'")
             ElseIf tok.Kind = TokenKind.Word AndAlso tok.Text.StartsWith("#") Then
                 ' #T: a temporary table, which SQLite finds by its name before the database's own.
                 lst(i) = New Token(TokenKind.Name, "[" & tok.Text & "]")
@@ -1034,6 +1039,8 @@ Friend Module TSqlBatch
                 Next
                 If iComma > 0 Then
                     Dim sType = Join(lst, iNext + 1, iComma - 1).Trim()
+                    ' CONVERT(VARCHAR(n), decimal column): the column's places (DecimalText).
+                    If lst(NextSignificant(lst, iNext)).IsWord(_TextTypes) AndAlso SplitTopLevel(lst, iNext + 1, iClose - 1).Count = 2 Then DecimalText(lst, iComma + 1, iClose - 1)
                     lst.RemoveRange(iNext + 1, iComma - iNext - 1)
                     lst.Insert(iNext + 1, New Token(TokenKind.Text, "'" & sType & "'"))
                 End If
@@ -1072,7 +1079,11 @@ Friend Module TSqlBatch
                         lst.RemoveRange(iAs, iClose - iAs)
                         lst.Insert(iAs, New Token(TokenKind.Word, " AS REAL), " & iScale & If(iScale = 0, ") AS INTEGER", "")))
                         lst(i) = New Token(TokenKind.Word, If(iScale = 0, "CAST(ROUND(CAST", "ROUND(CAST"))
+                    ElseIf lst(iType).IsWord(_TextTypes) Then
+                        ' CAST(decimal column AS VARCHAR(n)): the column's places (DecimalText).
+                        DecimalText(lst, iNext + 1, iAs - 1)
                     ElseIf lst(iType).IsWord(_DateTypes) OrElse lst(iType).IsWord("BIT") Then
+                        If lst(iType).IsWord("DATE") Then DateLiteralCompared(lst, iClose)
                         Dim sType = Join(lst, iType, iClose - 1).Trim()
                         lst.RemoveRange(iAs, iClose - iAs)
                         lst.Insert(iNext + 1, New Token(TokenKind.Text, "'" & sType & "'"))
@@ -1212,6 +1223,34 @@ Friend Module TSqlBatch
         Next
         Return False
     End Function
+
+    ''' <summary>
+    ''' CONVERT / CAST of a column to text, at tokens iStart..iEnd: SQL Server writes a decimal column with its declared
+    ''' places (DECIMAL(18,4) 12.5 gives 12.5000, MONEY 2 places), where SQLite's REAL gives 12.5. The column becomes
+    ''' TSQL_DECIMALTEXT(column, 'name'), which the database's declaration of that name formats (TSqlDecimalText).
+    ''' </summary>
+    Private Sub DecimalText(lst As List(Of Token), iStart As Integer, iEnd As Integer)
+        Dim iFirst = NextSignificant(lst, iStart - 1)
+        Dim iLast = PrevSignificant(lst, iEnd + 1)
+        If iFirst < 0 OrElse iLast < iFirst OrElse iLast > iEnd OrElse Not IsColumnReference(lst, iFirst, iLast) Then Exit Sub
+        Dim sColumn As String = TSqlRoutines.PlainName(lst(iLast).Text)
+        lst.Insert(iLast + 1, New Token(TokenKind.Word, ", '" & sColumn.Replace("'", "''") & "')"))
+        lst.Insert(iFirst, New Token(TokenKind.Word, "TSQL_DECIMALTEXT("))
+    End Sub
+
+    ''' <summary>
+    ''' CAST(x AS DATE) op 'text' (the CAST ending at iClose): SQL Server reads the text as a date, so that
+    ''' CAST(x AS DATE) = '2026-03-02T00:00:00.000' holds on that day; the stand-in's DATE is the text 2026-03-02, so the
+    ''' text becomes CONVERT('DATE', 'text') too.
+    ''' </summary>
+    Private Sub DateLiteralCompared(lst As List(Of Token), iClose As Integer)
+        Dim iOperator = NextSignificant(lst, iClose)
+        If iOperator < 0 OrElse lst(iOperator).Kind <> TokenKind.Symbol OrElse Array.IndexOf(_Comparisons, lst(iOperator).Text) < 0 Then Exit Sub
+        Dim iText = NextSignificant(lst, iOperator)
+        If iText < 0 OrElse lst(iText).Kind <> TokenKind.Text Then Exit Sub
+        lst.Insert(iText + 1, New Token(TokenKind.Symbol, ")"))
+        lst.Insert(iText, New Token(TokenKind.Word, "CONVERT('DATE', "))
+    End Sub
 
     ''' <summary>True where tokens iStart..iEnd name a column ([T.]col), not a variable or a literal.</summary>
     Private Function IsColumnReference(lst As List(Of Token), iStart As Integer, iEnd As Integer) As Boolean

@@ -133,4 +133,70 @@ Public Class StandInTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ConsignmentLinesShowTheDangerousGoodsWeightWithItsDeclaredPlaces()
+        ' GetSQL_TMS_ConsignmentLine: CONVERT(VARCHAR(100), [DGWeightValue]) + [DGWeightType]; the column is DECIMAL(18,4),
+        ' which SQL Server writes with its four places.
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT", "TMS_Consignment", "Consignment_Number", "CN")
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #3/2/2026#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders"}
+        typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
+        typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}
+        typConsignment.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Solvent", .Items = 2, .Weight = 30, .DGWeightValue = 12.5D, .DGWeightType = "KG"},
+                                           New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 80}}
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dtsLines As DataSet = clsConsignmentLine.GetConsignmentLines(typConsignment, typConnection)
+
+        Assert.Equal("Solvent 12.5000KG;Cartons ", String.Join(";", dtsLines.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Description") & " " & r("DGWeight"))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OrderFitsTheProposedManifestOfItsDeliveryRunStartingThatDay()
+        ' CheckFleetCapacity: CAST(EstStartDateTime AS DATE) = '2026-03-02T00:00:00.000'; SQL Server reads the text as a
+        ' date, so the manifest starting at 06:30 that day is found.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colManifest As New Hashtable From {{"@StatusID", TestDatabase.AddParam(typConnection, "MANIFEST_STATUS", "PROPOSED", e_ManifestStatus.Proposed)}, {"@Start", #3/2/2026 6:30:00 AM#}}
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [TMS_Manifest] ([DeliveryRunID], [EstStartDateTime], [StatusID]) VALUES (7, @Start, @StatusID)", colManifest))
+            colManifest("@ManifestID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [WeightCapacity], [CubicCapacity]) VALUES ('TRK1', 1000, 10)"))
+            colManifest("@FleetID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [TMS_ManifestFleet] ([ManifestID], [FleetID]) VALUES (@ManifestID, @FleetID)", colManifest))
+        End With
+        Dim typOrder As New cls_SalesOrder With {.DeliveryRunID = 7}
+        typOrder.SalesOrderLines = {New cls_SalesOrderLine With {.QtyOrdered = 5, ._ProductWeight = 10, ._ProductVolume = 0.1D}}
+        Dim lPreferManifestID As Long = 0
+
+        Assert.True(clsDeliveryRun.CheckFleetCapacity(typOrder, #3/2/2026#, typConnection, lPreferManifestID))
+
+        Assert.Equal(CLng(colManifest("@ManifestID")), lPreferManifestID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AutoCompleteRequestsCompletionOfOverdueJobsOnly()
+        ' MFGJobAutoCompleteJobs: ScheduledFinishDate <= '2026/03/02 10:00:00' (Format(Now, "yyyy/MM/dd HH:mm:ss")), which
+        ' SQL Server reads as a date: the job due an hour ago is asked to complete, the one due in an hour is not.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colJobs As New Hashtable From {{"@Overdue", Date.Now.AddHours(-1)}, {"@Due", Date.Now.AddHours(1)}}
+        With typConnection.dbcConnector
+            ' The job statuses, found by their Value: 5 is completed.
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MFG_JOB_STATUS', 'COMPLETED', 'Completed', '5')"))
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MFG_JOB_STATUS', 'RELEASED', 'Released', '3')"))
+            colJobs("@ReleasedID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [MFG_WorkCentre] ([Code], [IsAutoComplete]) VALUES ('PACK', 1)"))
+            colJobs("@WorkCentreID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [MFG_Job] ([JobNumber], [WorkCentreID], [StatusID], [ScheduledFinishDate]) VALUES ('J1', @WorkCentreID, @ReleasedID, @Overdue)", colJobs))
+            Assert.True(.ExecSQL("INSERT INTO [MFG_Job] ([JobNumber], [WorkCentreID], [StatusID], [ScheduledFinishDate]) VALUES ('J2', @WorkCentreID, @ReleasedID, @Due)", colJobs))
+        End With
+
+        Call New clsMFGJob(typConnection).MFGJobAutoCompleteJobs(typConnection)
+
+        Dim dtbJobs As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [JobNumber], [RequestCompletion] FROM [MFG_Job] ORDER BY [JobNumber]")
+        Assert.Equal("J1 1;J2 0", String.Join(";", dtbJobs.Rows.Cast(Of DataRow).Select(Function(r) r(0) & " " & r(1))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
