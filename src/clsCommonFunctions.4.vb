@@ -579,8 +579,8 @@ Partial Public Class clsCommonFunctions
         Try
             Dim sDefault_Parameter_ID As String = ""
 
-            ' With an empty text box, both code and description are set to the ID of the
-            ' TRANSLATIONS parameter whose code is sAssignTranslation.
+            ' With an empty text box, both code and description are set to the translation of
+            ' sAssignTranslation (the TRANSLATIONS row whose code it is).
             If txtTest.Text.Trim = String.Empty Then
 
                 sDefault_Parameter_ID = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.Code, sAssignTranslation, SearchParam_SortByTypes.ID)

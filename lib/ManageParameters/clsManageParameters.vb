@@ -137,10 +137,13 @@ Public Class clsManageParameters
     ''' The first row of list sParamName whose search column (SearchColumn of eSearchType) equals
     ''' vSearchValue, taking rows in the order of SortColumn(eSortBy); returns its ReturnColumn(eSortBy)
     ''' column, the ID unless the sort type names another. No match gives 0 for a numeric column and
-    ''' "" for a text column.
+    ''' "" for a text column. The TRANSLATIONS list holds texts (Code the English text, Description
+    ''' the text in the user's language): any argument form returns the Description, and the search
+    ''' text itself when no row holds one.
     ''' </summary>
     Public Function GetParamID(ByVal sParamName As String, Optional ByVal eSearchType As SearchParam_Types = SearchParam_Types.NumField1, Optional ByVal vSearchValue As Object = Nothing, Optional ByVal eSortBy As SearchParam_SortByTypes = SearchParam_SortByTypes.None) As Object
-        Dim sReturn As String = ReturnColumn(eSortBy)
+        Dim bTranslation As Boolean = String.Equals(sParamName, "TRANSLATIONS", StringComparison.OrdinalIgnoreCase)
+        Dim sReturn As String = If(bTranslation, "Description", ReturnColumn(eSortBy))
         Dim bText As Boolean = Array.IndexOf(_TextColumns, sReturn) >= 0 OrElse sReturn.StartsWith("TextField")
         Try
             Dim tbl As DataTable = LoadParams()
@@ -155,6 +158,7 @@ Public Class clsManageParameters
         Catch ex As Exception
             Report("GetParamID", ex)
         End Try
+        If bTranslation Then Return If(vSearchValue Is Nothing OrElse IsDBNull(vSearchValue), "", CStr(vSearchValue))
         If bText Then Return ""
         Return 0L
     End Function
