@@ -52,7 +52,7 @@ CREATE TABLE [Param] (
     [IsModified] INT NULL,
     [LastUpdated] DATETIME NULL,
     [UserID] INT NULL,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [Param_ML] (
@@ -124,7 +124,7 @@ CREATE TABLE [SyncConfigProcess] (
     [SequenceNo] INT NOT NULL DEFAULT 0,
     [MethodName] NVARCHAR(255) NULL,
     [LastUpdated] DATETIME NULL,
-    [GUID] UNIQUEIDENTIFIER NULL,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID(),
     [UpdateDateTimeOffset] DATETIMEOFFSET NULL
 )
 GO
@@ -132,7 +132,7 @@ CREATE TABLE [WMS_Warehouse] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [Code] NVARCHAR(50) NULL,
     [Description] NVARCHAR(255) NULL,
-    [GUID] UNIQUEIDENTIFIER NULL,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID(),
     [ContactPerson] NVARCHAR(100) NULL,
     [Notes] NVARCHAR(MAX) NULL,
     [UserDef1] NVARCHAR(255) NULL,
@@ -3926,7 +3926,7 @@ CREATE TABLE [FMS_CashReceiptsHeader] (
     [AfterpayOrderNo] NVARCHAR(255) NULL,
     [WarehouseID] INT NOT NULL DEFAULT 0,
     [BankDepositID] INT NOT NULL DEFAULT 0,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [FMS_CashReceiptsLines] (
@@ -9307,7 +9307,7 @@ CREATE TABLE [FMS_BankAccount] (
     [ChequeNumber] INT NOT NULL DEFAULT 0,
     [ChequeNoLength] INT NOT NULL DEFAULT 0,
     [CurrencyID] INT NOT NULL DEFAULT 0,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- GL cost centres (names by language in [FMS_GL_CostCentre_ML]) and the maps of a child company's accounts
@@ -13340,7 +13340,7 @@ CREATE TABLE [CompanyInfo] (
     [WebAddress] NVARCHAR(255) NULL,
     [OperCurrencyID] INT NOT NULL DEFAULT 0,
     [CompBranch] NVARCHAR(50) NULL,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- Folders where documents are kept (clsDirectoryConfig): one row a DIRECTORY_TYPE parameter, whose
@@ -13443,7 +13443,7 @@ CREATE TABLE [ComPortCommands] (
     [LastUpdated] DATETIME NULL,
     [Created] DATETIME NULL,
     [Active] INT NOT NULL DEFAULT 0,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- CRM categories (clsCRM_Category) and the function groups allowed to use each one.
@@ -13651,7 +13651,7 @@ CREATE TABLE [FormsReportFormat] (
     [DateCreated] DATETIME NULL,
     [DateUpdated] DATETIME NULL,
     [Active] INT NOT NULL DEFAULT 0,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- Function groups (ICS_Security): a user group holds function groups, a function group holds functions.
@@ -13670,7 +13670,7 @@ CREATE TABLE [HelpText] (
     [CustomisedByClient] NVARCHAR(255) NULL,
     [LastUpdated] DATETIME NULL,
     [LastUserID] INT NOT NULL DEFAULT 0,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- Images stored against a record (clsImageStore) and signatures captured for a document (clsSignatureImage).
@@ -13741,7 +13741,7 @@ CREATE TABLE [MenuStructure] (
     [CustomUpdatedByID] INT NOT NULL DEFAULT 0,
     [CustomDateUpdated] DATETIME NULL,
     [SearchField1Text] NVARCHAR(MAX) NULL,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- Opening times of a sender or receiver (clsOpenTimes) from a day and time to a day and time.
@@ -13971,7 +13971,7 @@ GO
 CREATE TABLE [SyncFixScripts] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [LastExecuted] DATETIME NULL,
-    [GUID] UNIQUEIDENTIFIER NULL,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID(),
     [Name] NVARCHAR(255) NULL,
     [SQLStatement] NVARCHAR(MAX) NULL,
     [EnteredByID] INT NOT NULL DEFAULT 0,
@@ -13989,7 +13989,7 @@ CREATE TABLE [SyncLog] (
     [RecordsUpdated] INT NOT NULL DEFAULT 0,
     [Message] NVARCHAR(MAX) NULL,
     [LastSyncDateTime] DATETIME NULL,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [SyncLogStatus] (
@@ -14003,7 +14003,7 @@ CREATE TABLE [SyncLogStatus] (
     [SyncRequestDateTime] DATETIMEOFFSET NULL,
     [LastGetSyncDateTime] DATETIMEOFFSET NULL,
     [LastPostSyncDateTime] DATETIMEOFFSET NULL,
-    [GUID] UNIQUEIDENTIFIER NULL
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- The task scheduler's automated tests (clsTaskSchedulerTestConfiguration).

@@ -448,6 +448,7 @@ Public Class StandInCommand
             Case "FLOAT" : Return GetType(Double)
             Case "REAL" : Return GetType(Single)
             Case "CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT" : Return GetType(String)
+            Case "UNIQUEIDENTIFIER" : Return GetType(Guid)
             Case Else : Return Nothing
         End Select
     End Function
@@ -457,6 +458,7 @@ Public Class StandInCommand
         If TSqlDates.IsNull(oValue) Then Return DBNull.Value
         If typ Is GetType(DateTime) Then Return TSqlDates.ToDate(oValue)
         If typ Is GetType(String) Then Return Convert.ToString(oValue, Globalization.CultureInfo.InvariantCulture)
+        If typ Is GetType(Guid) Then Return If(TypeOf oValue Is Guid, oValue, New Guid(Convert.ToString(oValue, Globalization.CultureInfo.InvariantCulture)))
         If typ Is GetType(Boolean) Then
             If TypeOf oValue Is String Then Return CStr(oValue).Trim().Equals("true", StringComparison.OrdinalIgnoreCase) OrElse (IsNumeric(oValue) AndAlso Val(oValue) <> 0)
             Return Convert.ToDouble(oValue, Globalization.CultureInfo.InvariantCulture) <> 0

@@ -14,7 +14,7 @@ Public Class StandInConnection
     Private _dbShared As StandInDatabase
 
     Shared Sub New()
-        For Each typ In {GetType(TSqlGetDate), GetType(TSqlSysDateTimeOffset), GetType(TSqlLen), GetType(TSqlDateAdd), GetType(TSqlDateDiff), GetType(TSqlConvert), GetType(TSqlRight), GetType(TSqlRegexp), GetType(TSqlRaisError),
+        For Each typ In {GetType(TSqlGetDate), GetType(TSqlNewId), GetType(TSqlSysDateTimeOffset), GetType(TSqlLen), GetType(TSqlDateAdd), GetType(TSqlDateDiff), GetType(TSqlConvert), GetType(TSqlRight), GetType(TSqlRegexp), GetType(TSqlRaisError),
                          GetType(TSqlCall), GetType(TSqlTable), GetType(TSqlVarSet), GetType(TSqlVarGet), GetType(TSqlAdd),
                          GetType(TSqlDatePart), GetType(TSqlYear), GetType(TSqlMonth), GetType(TSqlDay), GetType(TSqlStuff), GetType(TSqlDataLength), GetType(TSqlServerProperty), GetType(TSqlObjectProperty), GetType(TSqlStringAgg), GetType(TSqlAsDateOf)}
             SqliteFunction.RegisterFunction(typ)

@@ -713,7 +713,7 @@ Friend Module TSqlBatch
     End Function
 
     ''' <summary>
-    ''' The type of a term: CAST's or CONVERT's type, a database function's, GETDATE's, ISNULL's first argument's and DATEADD's date's; of a
+    ''' The type of a term: CAST's or CONVERT's type, a database function's, GETDATE's, NEWID's, ISNULL's first argument's and DATEADD's date's; of a
     ''' column only as that argument (bColumn), for elsewhere SQLite gives a column's declared type itself.
     ''' </summary>
     Private Function TermType(lstTerm As List(Of Token), bColumn As Boolean, lstProbe As List(Of List(Of Token))) As String
@@ -735,6 +735,8 @@ Friend Module TSqlBatch
             Return lstArgs(0)(NextSignificant(lstArgs(0), -1)).Text
         ElseIf lstTerm(iFirst).IsWord("GETDATE") Then
             Return "DATETIME"
+        ElseIf lstTerm(iFirst).IsWord("NEWID") Then
+            Return "UNIQUEIDENTIFIER"
         ElseIf (lstTerm(iFirst).IsWord("ISNULL") AndAlso lstArgs.Count = 2) OrElse (lstTerm(iFirst).IsWord("DATEADD") AndAlso lstArgs.Count = 3) Then
             ' ISNULL(x, y) and DATEADD(part, n, x) take x's type.
             Dim lstArg = lstArgs(If(lstArgs.Count = 3, 2, 0))

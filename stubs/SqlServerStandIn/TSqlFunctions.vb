@@ -1,4 +1,4 @@
-' Stands in for SQL Server's built-in functions that SQLite lacks (GETDATE, SYSDATETIMEOFFSET, DATEADD,
+' Stands in for SQL Server's built-in functions that SQLite lacks (GETDATE, NEWID, SYSDATETIMEOFFSET, DATEADD,
 ' DATEDIFF, DATEPART, YEAR, MONTH, DAY, LEN, CONVERT, RIGHT, STUFF, DATALENGTH, SERVERPROPERTY, OBJECTPROPERTY, STRING_AGG, REGEXP for LIKE
 ' with [ ] classes, RAISERROR), added to SQLite as functions of the same name, and for what the stand-in's
 ' rewriting calls: the database's functions (TSQL_CALL, TSQL_TABLE), variables set row by row (TSQL_SETVAR,
@@ -44,6 +44,15 @@ Public Class TSqlGetDate
     Inherits SqliteFunction
     Public Overrides Function Invoke(args() As Object) As Object
         Return DateTime.Now.ToString(DateFormat, CultureInfo.InvariantCulture)
+    End Function
+End Class
+
+''' <summary>NEWID(): a new uniqueidentifier on each call, as text in SQL Server's form (upper-case hex digits in 8-4-4-4-12 groups).</summary>
+<SqliteFunction(Name:="NEWID", Arguments:=0, FuncType:=FunctionType.Scalar)>
+Public Class TSqlNewId
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args() As Object) As Object
+        Return Guid.NewGuid().ToString("D").ToUpperInvariant()
     End Function
 End Class
 

@@ -92,4 +92,28 @@ Public Class SyncTests
         Assert.Equal("", typSite.chlHandler.GetMessageHistory)
     End Sub
 
+    <Fact>
+    Public Sub AProcessStepSavedByItsOwnInsertSyncsUnderTheGuidTheDatabaseGaveIt()
+        Dim typServer = TestDatabase.Connect()
+        ' The host and run mode parameters, added without GUIDs as the parameter screens add them.
+        Exec(typServer, "INSERT INTO [Param] ([Param], [Code], [NumField1]) VALUES ('SYNCCONFIG_PROCESS_HOST', 'SERVER', 2)")
+        Dim lHostID As Long = typServer.dbcConnector.Identity
+        Exec(typServer, "INSERT INTO [Param] ([Param], [Code], [NumField1]) VALUES ('SYNCCONFIG_RUN_MODES', 'POST', 2)")
+        Dim lRunModeID As Long = typServer.dbcConnector.Identity
+        Dim typConfig = LoadSyncConfig(typServer, "DBStructure.cls_SyncConfigProcess")
+        Assert.True(clsSyncConfigProcess.InsertSyncConfigProcess(New cls_SyncConfigProcess With {.SyncConfigId = typConfig.ID, .HostId = lHostID, .RunModeId = lRunModeID, .SequenceNo = 1,
+                                                                                                 .FullMethodName = "DBStructure.clsSyncConfig.PostProcessSyncFixScripts"}, typServer))
+        Dim typSaved As cls_SyncConfigProcess = clsSyncConfigProcess.GetSyncConfigProcessList("WHERE SyncConfigId = " & typConfig.ID, typServer).Single
+
+        Dim typRead As icsSync.cls_Sync.SyncResult = New clsSync().GetDataToSync(typServer, typConfig, 10, Guid.Empty, New List(Of icsSync.cls_Sync.SyncFilter), Nothing)
+
+        Assert.True(typRead.IsSuccessful, typRead.Message)
+        Assert.NotEqual(Guid.Empty, typSaved.GUID)
+        Assert.Equal({typSaved.GUID}, typRead.SyncResultGUIDs.ToArray)
+        Dim drwSent As DataRow = typRead.Data.Tables(0).Rows(0)
+        Dim dtParams As DataTable = typServer.dbcConnector.GetDataTable("SELECT [GUID] FROM [Param] WHERE [ID] IN (@Host, @RunMode) ORDER BY [ID]", New Hashtable From {{"@Host", lHostID}, {"@RunMode", lRunModeID}})
+        Assert.Equal({New Guid(dtParams.Rows(0)(0).ToString), New Guid(dtParams.Rows(1)(0).ToString)}, {New Guid(drwSent("HostIdGUID").ToString), New Guid(drwSent("RunModeIdGUID").ToString)})
+        Assert.Equal("", typServer.chlHandler.GetMessageHistory)
+    End Sub
+
 End Class

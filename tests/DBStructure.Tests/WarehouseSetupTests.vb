@@ -1,4 +1,4 @@
-''' <summary>Warehouse set-up and records on the stand-in database: default areas, locked products, the cycle count setup, document batches, receipt transactions, a stock order's e-mail and its PDF, service charges, principals' charging defaults.</summary>
+''' <summary>Warehouse set-up and records on the stand-in database: default areas, locked products, the cycle count setup, document batches, receipt transactions, a stock order's e-mail and its PDF, service charges, principals' charging defaults, a warehouse's GUID.</summary>
 Public Class WarehouseSetupTests
 
     <Fact>
@@ -150,6 +150,20 @@ Public Class WarehouseSetupTests
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.True(File.Exists(sFolder & "SO0001.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AWarehouseSavedByItsOwnInsertGetsAGuidFromTheDatabaseAndIsFoundByIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsWarehouse.InsertWarehouse(New cls_WMS_Warehouse With {.Code = "NTH", .Description = "North"}, typConnection))
+        Assert.True(clsWarehouse.InsertWarehouse(New cls_WMS_Warehouse With {.Code = "STH", .Description = "South"}, typConnection))
+
+        Dim lstGUIDs As List(Of Guid) = clsWarehouse.GetWarehouseGUID(typConnection, " WHERE [Code] IN ('NTH', 'STH')")
+
+        Assert.Equal(2, lstGUIDs.Count)
+        Assert.DoesNotContain(Guid.Empty, lstGUIDs)
+        Assert.Equal({"NTH", "STH"}, lstGUIDs.Select(Function(g) clsWarehouse.GetWarehouseForGUID(typConnection, g).Code).OrderBy(Function(s) s).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
