@@ -1151,10 +1151,10 @@ Public Class clsMFG_CostUpdate
 
             ' get the default value for the selected cost update method
             lDefault = CLng(Val(clsMFGCostDV.GetValue("DEFAULT_METHOD", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
-            ' A missing default maps to 0, which falls back to theoretical costing below.
+            ' A missing default finds no row (-9999) or an empty value (0); both fall back to theoretical costing below.
             eCostMethod = clsParamVar.GetEnum(typConnection, "MFG_COST_UPDATE_GROUPS", lDefault, CType(4, ManageParameters.ReturnTypes), False)
             ' if default is not set then use theoretical method
-            If eCostMethod = 0 Then eCostMethod = eMFGCostUpdateGroup.Theoretical
+            If eCostMethod <= 0 Then eCostMethod = eMFGCostUpdateGroup.Theoretical
             ' determine if we need to drill down formulas
             bDrillDown = (Val(clsMFGCostDV.GetValue("DRILL_DOWN", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsParamVar.GetID(typConnection, "YESNO", DBConnector.YesNoType.Yes, CType(4, ManageParameters.ReturnTypes), False))
 

@@ -110,7 +110,7 @@ Public Class CostUpdateTests
     Public Sub ProductMadeByAFormulaIsCostedFromItsLinesPerBaseQuantity()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "MFG_COST_UPDATE", "MFG_CostUpdate", "UpdateNo", "U")
-        SeedTheoreticalDefault(typConnection)
+        ' No default method is set up: the theoretical costs are used.
         Dim lPaint As Long = SeedCostedProduct(typConnection, "PAINT", 0)
         Dim lResin As Long = SeedCostedProduct(typConnection, "RESIN", 2)
         Dim lPigment As Long = SeedCostedProduct(typConnection, "PIGMENT", 10)

@@ -170,6 +170,28 @@ Public Class MfgJobTests
     End Sub
 
     <Fact>
+    Public Sub ColourChangeOfAJobSubstitutesItsPartAndMovesTheCommitment()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = NewReleasedJob(typConnection, lFrame, lTube)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        ' The tube is object 11 in material 5, colour 21; the same tube in colour 22 is its substitute.
+        Dim lBlueTube As Long = SeedProduct(typConnection, "TUBE-BLUE")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [ProductColourObjectID] = 11, [ProductMaterialID] = 5, [ProductColourID] = CASE WHEN [ID] = @Tube THEN 21 ELSE 22 END, [Active] = 1 WHERE [ID] IN (@Tube, @Blue)",
+                                                       New Hashtable From {{"@Tube", lTube}, {"@Blue", lBlueTube}}))
+        Dim typColour As New cls_MFG_JobProductColour With {.JobID = typJob.ID, .ProductColourObjectID = 11, .ProductMaterialID = 5, .ProductColourID = 21, ._ChangeToProductColourID = 22}
+
+        Assert.True(clsMFGJobProductColour.JobProductColour_ProcessSubstitutions(typColour, typConnection, False))
+
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [MFG_JobProcess] WHERE [ProductID] = " & lBlueTube & " AND [JobID] = " & typJob.ID).Tables(0).Rows.Count)
+        Assert.Equal(0D, StockQty(typConnection, lTube, "MFGCommittedQty"))
+        Assert.Equal(40D, StockQty(typConnection, lBlueTube, "MFGCommittedQty"))
+        ' No tube in colour 23: the change is refused before anything is written.
+        Assert.False(clsMFGJobProductColour.JobProductColour_ProcessSubstitutions(New cls_MFG_JobProductColour With {.JobID = typJob.ID, .ProductColourObjectID = 11, .ProductMaterialID = 5, .ProductColourID = 22, ._ChangeToProductColourID = 23}, typConnection, False))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub PickJobOfAnMfgJobIsNumberedAfterItAndReadWithItsLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")

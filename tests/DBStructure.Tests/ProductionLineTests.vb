@@ -59,7 +59,7 @@ Public Class ProductionLineTests
     End Sub
 
     <Fact>
-    Public Sub ScheduleIsGeneratedFromTheLinesCycleOverItsWorkingDays()
+    Public Sub ScheduleIsGeneratedFromTheLinesCycleAndReTimedWhenRowsAreMoved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lLineID As Long = SeedProductionLine(typConnection, "LINE1")
         Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "VANS", 0)
@@ -89,6 +89,26 @@ Public Class ProductionLineTests
         Assert.All(lstSchedule, Sub(s) Assert.Equal(lStageID, s.StatusID))
         Assert.True(clsMFG_ProductionSchedule.IsDayScheduled(#1/5/2027#, typConnection))
         Assert.False(clsMFG_ProductionSchedule.IsDayScheduled(#1/7/2027#, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' The planner drops the second van, moves the third up and adds a new one at the end.
+        Dim dtaGrid As DataTable = typConnection.dbcConnector.GetDataTable("SELECT *, [AssemblyOrder] AS [RowNumber], @GroupID AS [ProductGroupID] FROM [MFG_ProductionSchedule] WHERE [ProductionLineID] = @LineID", New Hashtable From {{"@GroupID", lGroupID}, {"@LineID", lLineID}})
+        Dim drwNew As DataRow = dtaGrid.NewRow
+        drwNew.ItemArray = dtaGrid.Select("[RowNumber] = 3")(0).ItemArray
+        drwNew("ID") = 0
+        drwNew("RunNumber") = ""
+        drwNew("RowNumber") = 4
+        dtaGrid.Rows.Add(drwNew)
+        Assert.True(New clsMFG_ProductionSchedule().Update_ProductionSchedule(typConnection, New DataView(dtaGrid, "[RowNumber] <> 2", "", DataViewRowState.CurrentRows), {lstSchedule(1).ID}))
+
+        ' Monday takes the first and third vans in their run; the new one goes on Tuesday in a run of its own with a VIN of its own.
+        lstSchedule = clsMFG_ProductionSchedule.GetMFG_ProductionScheduleList(" WHERE [ProductionLineID] = " & lLineID & " AND [IsCancelled] = 0 ORDER BY [OnLineDate], [OnLineSequence]", typConnection)
+        Assert.Equal({#1/4/2027#, #1/4/2027#, #1/5/2027#}, lstSchedule.Select(Function(s) s.OnLineDate).ToArray)
+        Assert.Equal({#1/4/2027#, #1/5/2027#, #1/5/2027#}, lstSchedule.Select(Function(s) s.OffLineDate).ToArray)
+        Assert.Equal({1, 2, 1}, lstSchedule.Select(Function(s) s.AssemblyOrder).ToArray)
+        Assert.NotEqual(lstSchedule(0).RunNumber, lstSchedule(2).RunNumber)
+        Assert.Equal(3, lstSchedule.Select(Function(s) s.VIN).Where(Function(v) v <> "").Distinct.Count)
+        Assert.Equal(1, clsMFG_ProductionSchedule.GetMFG_ProductionScheduleList(" WHERE [ProductionLineID] = " & lLineID & " AND [IsCancelled] = 1", typConnection).Count)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

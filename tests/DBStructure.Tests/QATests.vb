@@ -41,6 +41,25 @@ Public Class QATests
     End Sub
 
     <Fact>
+    Public Sub OptionOfAQuestionIsUpdatedOnItsOwnAndOfferedInTheDropDown()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typQuestion As New cls_QA_Question With {.Code = "LIDS", .Question = "Are the lids on?", .AnswerType = 3}
+        typQuestion.MultipleChoiceLines.Add(New cls_QA_QuestionMultipleChoice With {.DisplayOrder = 1, .OptionText = "All", .CorrectFlag = 1})
+        typQuestion.MultipleChoiceLines.Add(New cls_QA_QuestionMultipleChoice With {.DisplayOrder = 2, .OptionText = "Some", .IncorrectFlag = 1})
+        Assert.True(clsQA_Question.InsertQA_Question(typQuestion, typConnection))
+        Dim typSome As cls_QA_QuestionMultipleChoice = clsQAQuestionMultipleChoice.GetAllMultipleChoiceOptions(typQuestion.ID, typConnection).Single(Function(o) o.OptionText = "Some")
+        typSome.OptionText = "None"
+
+        Assert.True(clsQAQuestionMultipleChoice.UpdateQA_QuestionMultipleChoice(typSome, typConnection))
+
+        Assert.Equal("None", clsQAQuestionMultipleChoice.GetQA_QuestionMultipleChoice(typSome.ID, typConnection).OptionText)
+        Dim cboOptions As New DevExpress.XtraEditors.Repository.RepositoryItemComboBox
+        clsQAQuestionMultipleChoice.LoadMultipleChoiceOptions(typQuestion.ID, cboOptions, typConnection)
+        Assert.Equal({"All", "None"}, cboOptions.Items.Cast(Of Object).Select(Function(o) o.ToString).OrderBy(Function(o) o).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub QuestionSetListsItsQuestionsAndIsTheOnlyDefaultForItsType()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typLids As cls_QA_Question = SaveQuestion(typConnection, "LIDS")
