@@ -489,14 +489,14 @@ Public Class clsSendSMS
             If lConsignmentID <= 0 Then Return False
 
             Dim cSMSTemplate As cls_SMSTemplate
-            Dim lDocID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 43)
+            Dim lDocID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 43, ManageParameters.ReturnTypes.NumField1)
             cSMSTemplate = clsSMSTemplate.GetSMSTemplate("WHERE TemplateForID = " & lDocID, typConnection)
 
             If cSMSTemplate.ID = 0 Then Return False
 
             If cSMSTemplate.Active = YesNoType.No Then Return False
 
-            Dim lDocumentTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 43)
+            Dim lDocumentTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 43, ManageParameters.ReturnTypes.NumField1)
             Dim lstRecipients As New List(Of String)
 
             ' No existing log is checked here, so each call with valid recipients queues another

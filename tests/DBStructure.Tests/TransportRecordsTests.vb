@@ -246,4 +246,41 @@ Public Class TransportRecordsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AfterAPickupTheNextStopsReceiverIsQueuedAnSms()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Transport and SMS installed, read in as the calling program does when it starts; the process-wide list is cleared after.
+        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "TMS", ICS_Enums.enumICSModules.TMS, 1)
+        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "SMS", ICS_Enums.enumICSModules.SMS, 1)
+        Try
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.TMS, typConnection, True))
+            ' The next-job alert: its recipients are the consignment's receiver (the type's Value names that statement), and its template.
+            Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsNextJobReceiver', @p0, '', 0, GETDATE(), 0, 0, 0, 0, '', 'Next job receiver')",
+                                           "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
+            Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EXPORT_MAILING_TYPE', 'NEXTJOB', 'Next job', @p0, @p1)", EnumEmailAndExportType.Consignment_NextJob_Alert, lStatementID.ToString)
+            TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
+            Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Next job", .TemplateForID = lTypeID, .Message = "Your driver is on the way"}, typConnection))
+            ' Manifest 9: the first stop is delivered, the second (consignment 21) is next.
+            Dim lDeliveredID As Long = TestDatabase.AddParam(typConnection, "TRACKING_STATUS", "DELIVERED", 6)
+            Dim lConsignmentIDs As New List(Of Long)
+            For Each sPhone As String In {"0400 000 001", "0400 000 002"}
+                lConsignmentIDs.Add(Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverTelephoneNo]) VALUES (@p0, @p0)", sPhone))
+            Next
+            For ixL As Integer = 0 To 1
+                Assert.True(clsManifestLine.InsertTMS_ManifestLine(New cls_TMS_ManifestLine With {.ManifestID = 9, .ConsignmentID = lConsignmentIDs(ixL), .OrderPosition = ixL + 1, .LineStatusID = If(ixL = 0, lDeliveredID, 0), .ManifestType = e_ManifestType.Delivery}, typConnection))
+            Next
+
+            Assert.True(clsTMS_Manifest.CheckForNextJobSMSAfterPickupOrDelivery(9, typConnection))
+
+            Dim typLog As cls_SMSLog = clsSMSLog.GetSMSLog(" WHERE [DocumentTypeID] = " & lTypeID, typConnection)
+            Assert.Equal(lConsignmentIDs(1), typLog.DocumentID)
+            ' The manifest is the log's second reference (not read back by the log's own select).
+            Assert.Equal(9L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentID_2] FROM [SMSLog] WHERE [ID] = @ID", New Hashtable From {{"@ID", typLog.ID}}).Rows(0)(0)))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            GetType(clsModulesInstalled).GetField("_hstModulesInstalled", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
 End Class
