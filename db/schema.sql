@@ -8707,7 +8707,9 @@ GO
 -- quantity still to complete and 5 its components still to use (12 and 11 for forecast batch cards, status
 -- NumField1 4 or 7), 8 the closing stock. Sales and purchases count up to @UpToDate, jobs and batch cards
 -- up to @UpToDateMFG; forecast documents only with @IncludeForecast 1. StockIn is positive, StockOut
--- negative; NetStockAmt runs over the rows in the caller's order, NetTotalQty adds the work in progress,
+-- negative; the stock-now row holds its stock in NetStockAmt alone (StockIn 0: the readers start their running
+-- stock from its NetStockAmt and add each row's StockIn, WIPQty and StockOut to it); NetStockAmt runs
+-- over the rows in the caller's order, NetTotalQty adds the work in progress,
 -- WorstCaseStock (with @ShowWorstCase 1) counts nothing coming in after the stock now. A product with no
 -- document in the horizon gives rows only with @ShowNonZero 1 and stock not zero; with @BelowMinOnly 1,
 -- only a product whose running stock falls below its minimum gives rows. Jobs carry their run reference
@@ -8799,7 +8801,7 @@ RETURN
     Lines AS (
         SELECT 0 AS [ID], 0 AS [DocumentID], 7 AS [DocumentType], 1 AS [LineType], '' AS [OrderNo], NULL AS [OrderDate], NULL AS [ETADate],
                0 AS [CustomerID], '' AS [CustomerCode], '' AS [CustomerDesc], '' AS [Reference], 0 AS [StatusID],
-               Stock.[SOHQty] AS [StockIn], 0 AS [StockOut], 0 AS [IsPurchOrder], '' AS [RunReference], '' AS [WorkCentreDesc],
+               0 AS [StockIn], 0 AS [StockOut], 0 AS [IsPurchOrder], '' AS [RunReference], '' AS [WorkCentreDesc],
                NULL AS [TopScheduledStartDate], NULL AS [TopScheduledFinishDate]
         FROM Stock
         UNION ALL
@@ -8810,9 +8812,9 @@ RETURN
     Running AS (
         SELECT Lines.*, Stock.[ProductID], Stock.[WIPQty] AS [NetWIPQty], Stock.[MinStockLevel], Stock.[MaxStockLevel], Stock.[MinOrderQty],
                Stock.[OrderMultiple], Stock.[LeadTime],
-               SUM(Lines.[StockIn] + Lines.[StockOut]) OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
+               SUM(CASE WHEN Lines.[LineType] = 1 THEN Stock.[SOHQty] ELSE Lines.[StockIn] + Lines.[StockOut] END) OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
                    Lines.[OrderDate], Lines.[OrderNo], Lines.[ID] ROWS UNBOUNDED PRECEDING) AS [NetStockAmt],
-               SUM(CASE WHEN @ShowWorstCase = 1 AND Lines.[LineType] = 2 THEN Lines.[StockOut] ELSE Lines.[StockIn] + Lines.[StockOut] END)
+               SUM(CASE WHEN Lines.[LineType] = 1 THEN Stock.[SOHQty] WHEN @ShowWorstCase = 1 AND Lines.[LineType] = 2 THEN Lines.[StockOut] ELSE Lines.[StockIn] + Lines.[StockOut] END)
                    OVER (ORDER BY Lines.[LineType], Lines.[ETADate], Lines.[IsPurchOrder] DESC, Lines.[RunReference],
                    Lines.[OrderDate], Lines.[OrderNo], Lines.[ID] ROWS UNBOUNDED PRECEDING) AS [WorstCaseStock]
         FROM Lines CROSS JOIN Stock

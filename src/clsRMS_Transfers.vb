@@ -138,9 +138,6 @@ Public Class clsRMS_Transfers
         ' A pick and putaway row is created only for the two pick statuses.
         sSQL &= clsRMS_PickPutaway.GetSQL_Insert_RMS_PickPutaway(typRMS_Transfers, sTransferID, typConnection)
       End If
-      ' On insert, the record update always runs. It sets CurStatusID and LastUpdated, and moves
-      ' the location only if the new transfer is already Completed or Receipted.
-      sSQL &= GetSQL_Update_RMS_Records(typRMS_Transfers, False, typConnection)
       sSQL &= clsRMS_Transactions.GetSQL_Insert_Transfer_Transactions(eRMS_TransactionType.TfrEntry, _
           sTransferID, typConnection)
 
@@ -156,6 +153,10 @@ Public Class clsRMS_Transfers
         sSQL &= clsRMS_Transactions.GetSQL_Insert_Transfer_Transactions(eRMS_TransactionType.TfrEntryDescendant, _
             sTransferID, typConnection)
       End If
+      ' On insert, the record update always runs. It sets CurStatusID and LastUpdated, and moves
+      ' the location only if the new transfer is already Completed or Receipted. It comes after the
+      ' descendants are found, as they are taken from the parent record's warehouse before the move.
+      sSQL &= GetSQL_Update_RMS_Records(typRMS_Transfers, False, typConnection)
 
       '> This function executes the SQL and creates a Transaction if required
       bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)

@@ -168,8 +168,8 @@ Public Class clsStockWarningCache
                         typActualLine.SOHQty = dblEOD 'Repeat the last EOD doc in the new day to see reset the actual value next time
                     End If
                     typActualLine.EndOfDay = dtETA.Date
-                    ' Example: a balance of 10 with StockIn 5, StockOut 8 and WIPQty 0 becomes 7.
-                    typActualLine.SOHQty += CDec(drvRow("StockIn")) - drvRow("StockOut") + drvRow("WIPQty")
+                    ' Example: a balance of 10 with StockIn 5, StockOut -8 and WIPQty 0 becomes 7.
+                    typActualLine.SOHQty += CDec(drvRow("StockIn")) + drvRow("StockOut") + drvRow("WIPQty")
                     Select Case typDocumentType
                         Case eForecastDocumentType.Initial
                         Case eForecastDocumentType.Closing

@@ -208,7 +208,7 @@ Public Class clsStocktake
                     sSQLString &= "LEFT JOIN Debtor AS Customer ON Customer.ID = Product.CustomerID " & vbNewLine
                     sSQLString &= "LEFT JOIN Debtor_ML AS Customer_ML ON Customer_ML.DebtorID = Customer.ID "
                     sSQLString &= "AND Customer_ML.LanguageID = " & typConnection.chlHandler.Language.CurrentLanguageID & vbNewLine
-                    sSQLString &= "INNER JOIN Param as SOH_UOM on SOH_UOM.[ID]=[Product].[SOH_UOMID] " & vbNewLine
+                    sSQLString &= "LEFT JOIN Param as SOH_UOM on SOH_UOM.[ID]=[Product].[SOH_UOMID] " & vbNewLine
                     sSQLString &= "LEFT JOIN Param_ML as SOH_UOM_ML ON SOH_UOM_ML.ParamID = SOH_UOM.[ID] "
                     sSQLString &= "AND [SOH_UOM_ML].[LanguageID] = " & typConnection.chlHandler.Language.CurrentLanguageID & vbNewLine
                     sSQLString &= "LEFT JOIN MFG_Job ON MFG_Job.ID = StockLines.JobID " & vbNewLine
