@@ -34,6 +34,30 @@ Public Class WarehouseFollowUpTests
     End Sub
 
     <Fact>
+    Public Sub TheLowStockDateWithAveragesStartsFromTheStockOnHandOnce()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dteDelivery As Date = Today.AddDays(3)
+        Dim colOrder As New Hashtable From {{"@Delivery", dteDelivery}}
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH9', 'Forecast warehouse')"))
+            colOrder("@WarehouseID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('QUINCE', 'Quince')"))
+            colOrder("@ProductID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty], [MinStockLevel]) VALUES (@ProductID, @WarehouseID, 10, 5)", colOrder))
+            Assert.True(.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [WarehouseID], [DeliveryDate]) VALUES ('S1', @WarehouseID, @Delivery)", colOrder))
+            colOrder("@OrderID") = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID], [SOHQtyOrdered]) VALUES (@OrderID, @ProductID, @WarehouseID, 8)", colOrder))
+        End With
+
+        ' With no daily averages set, the averaged stock is the stock on hand, 10, less the 8 sold.
+        Dim dteLow As Date = New clsStockForecast().GetProductForecastLowStockDate(typConnection, CLng(colOrder("@ProductID")), CLng(colOrder("@WarehouseID")), Today.AddDays(10), True, True)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(dteDelivery, dteLow)
+        Assert.Equal(2D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [EstimatedLowStockQty] FROM [WMS_ProdWH]").Tables(0).Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub ACompletedTransferOfABoxToAnotherWarehouseTakesTheFilesStoredWithIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
