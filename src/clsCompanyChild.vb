@@ -399,7 +399,7 @@ Public Class clsCompanyChild
                                          sTemp) = True Then
                         'Check whether database already has a Parent
                         'The active child database could already have a parent defined
-                        If (clsCompanyParent.GetCompanyParent(typConnection).ID > 0) Then
+                        If (clsCompanyParent.Populate_CompanyParent(db.GetDataSet(clsCompanyParent.GetSQL_CompanyParent(typConnection)), typConnection).ID > 0) Then
                             ' When GetCompanyParent reports an existing parent, the link is
                             ' refused. Returning False makes the caller roll back its own
                             ' transaction.

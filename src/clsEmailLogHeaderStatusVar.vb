@@ -14,10 +14,9 @@ End Class
 Public Class clsEmailLogLineStatusVar
   Public Shared Function GetValue(ByVal eStatus As EnumEmailLogDetailStatus,
                                   ByVal typConnection As clsConnectionVars,
-                                  Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.NumField1) As String
+                                  Optional ByVal eField As ManageParameters.ReturnTypes = ManageParameters.ReturnTypes.ID) As String
 
-    ' Callers assign this string to Long status fields, so the stored parameter value must be
-    ' numeric.
+    ' Callers assign this string to the lines' status IDs, which their readers match with the row's ID.
     Return clsParamVar.GetValue(typConnection, "EMAILLOGDETAIL_STATUS", "NumField1 = " & Val(eStatus), eField)
   End Function
 End Class

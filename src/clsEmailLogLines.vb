@@ -229,12 +229,10 @@ Public Class clsEmailLogLines : Implements IDisposable
             strSQL &= ", [NumField1] "
             strSQL &= ", [NumField2] "
             strSQL &= ", [NumField3] "
-            ' Val turns a non-numeric parameter value into 0, which would then be written as the
-            ' status.
-            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))
+            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
             strSQL &= ", [GroupID] "
             ' GroupStatusID is set to the same pending value as StatusID.
-            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))    'Change to new
+            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))    'Change to new
             strSQL &= ", getdate() "
             strSQL &= ", SendAsOneEmail "
             strSQL &= " FROM EmailLogLines "
@@ -244,7 +242,7 @@ Public Class clsEmailLogLines : Implements IDisposable
             ' here.
             strSQL &= " SET @LineID = @@IDENTITY "
             strSQL &= " INSERT INTO EmailLogLineAddress(EmailAddress, EmailLogLineID, StatusID) "
-            strSQL &= " SELECT EmailLogLineAddress.EmailAddress, @LineID, " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))
+            strSQL &= " SELECT EmailLogLineAddress.EmailAddress, @LineID, " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
             strSQL &= " FROM EmailLogLineAddress WHERE EmailLogLineID = " & lEmailLogID
         Catch ex As Exception
             ' Same fallback: running the returned text logs the failure.
@@ -321,9 +319,9 @@ Public Class clsEmailLogLines : Implements IDisposable
             strSQL &= ", [NumField1] "
             strSQL &= ", [NumField2] "
             strSQL &= ", [NumField3] "
-            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))
+            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
             strSQL &= ", [GroupID] "
-            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))    'Change to new
+            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))    'Change to new
             strSQL &= ", getdate() "
             strSQL &= ", SendAsOneEmail "
             strSQL &= " FROM EmailLogLines "
@@ -332,7 +330,7 @@ Public Class clsEmailLogLines : Implements IDisposable
             ' that creates the copy.
             strSQL &= "   SET @NewLineID = @@IDENTITY " & vbNewLine
             strSQL &= "   INSERT INTO EmailLogLineAddress(EmailAddress, EmailLogLineID, StatusID) "
-            strSQL &= "   SELECT EmailLogLineAddress.EmailAddress, @NewLineID, " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))
+            strSQL &= "   SELECT EmailLogLineAddress.EmailAddress, @NewLineID, " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
             strSQL &= "   FROM EmailLogLineAddress WHERE EmailLogLineID = @EmailLogLineID " & vbNewLine
             ' This fetch must stay the last statement in the loop. Without it @@FETCH_STATUS never
             ' changes and the loop does not end.
@@ -412,16 +410,16 @@ Public Class clsEmailLogLines : Implements IDisposable
             strSQL &= ", [NumField1] "
             strSQL &= ", [NumField2] "
             strSQL &= ", [NumField3] "
-            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))
+            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
             strSQL &= ", [GroupID] "
-            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))
+            strSQL &= ", " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
             strSQL &= ", getdate() "
             strSQL &= ", SendAsOneEmail "
             strSQL &= " FROM EmailLogLines "
             strSQL &= " WHERE ID = @EmailLogLineID " & vbNewLine
             strSQL &= "   SET @NewLineID = @@IDENTITY " & vbNewLine
             strSQL &= "   INSERT INTO EmailLogLineAddress(EmailAddress, EmailLogLineID, StatusID) "
-            strSQL &= "   SELECT EmailLogLineAddress.EmailAddress, @NewLineID, " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.Value))
+            strSQL &= "   SELECT EmailLogLineAddress.EmailAddress, @NewLineID, " & Val(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID))
             ' Only the selected addresses of the old line are copied. For example, picking 2 of a
             ' line's 5 addresses gives a new line with 2 addresses.
             strSQL &= "   FROM EmailLogLineAddress WHERE EmailLogLineID = @EmailLogLineID AND ID IN(" & String.Join(",", lstEmailLogLineAddressID) & ")"
@@ -674,9 +672,7 @@ Public Class clsEmailLogLines : Implements IDisposable
         Dim bReturn As Boolean = False
         Try
             Dim strSQL As String = ""
-            ' Val gives 0 when the parameter value is not numeric, and 0 would then be stored as
-            ' the status.
-            Dim lStatus As Long = Val(clsEmailLogLineStatusVar.GetValue(eLineStatus, typConnection, ManageParameters.ReturnTypes.Value))
+            Dim lStatus As Long = Val(clsEmailLogLineStatusVar.GetValue(eLineStatus, typConnection, ManageParameters.ReturnTypes.ID))
             strSQL &= "DECLARE @LineID AS BIGINT " & vbNewLine
             strSQL &= "DECLARE @GroupID AS BIGINT" & vbNewLine
             strSQL &= "DECLARE @StatusID AS BIGINT " & vbNewLine

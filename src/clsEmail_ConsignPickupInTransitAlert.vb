@@ -110,7 +110,7 @@ Public Class clsEmail_ConsignPickupInTransitAlert
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_46", {typConsignment.Consignment_Number})), vbCritical)
                     Continue For
                 End If
-                Dim intStatusPending As Integer = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.Value, False)
+                Dim intStatusPending As Integer = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
                 typEmailLogLine.AddNewAddress(typEmail.EmailAddress, intStatusPending)
             Next
         Catch ex As Exception

@@ -59,8 +59,8 @@ Public Class clsEmail_Consignment
 
         ' Line and group status both start as Pending, read from the EMAILLOGDETAIL_STATUS
         ' parameters.
-        .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.NumField1)
-        .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.NumField1)
+        .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
+        .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
 
         ' The depot makes the booking, so its e-mail is the sender when available
         If strDepotEmail <> "" Then

@@ -125,7 +125,7 @@ Public Class clsEmail_ConsignmentInTransitAlert
                 End If
                 ' The per-address status is read as the parameter Value. The line-level status
                 ' above is read as an ID.
-                Dim intStatusPending As Integer = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.Value, False)
+                Dim intStatusPending As Integer = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", 4, ManageParameters.ReturnTypes.NumField1, False)
                 typEmailLogLine.AddNewAddress(typEmail.EmailAddress, intStatusPending)
             Next
         Catch ex As Exception

@@ -44,8 +44,8 @@ Public Class clsEmail_Statement : Implements IDisposable
         .Subject = Replace(.Subject, "<<CUSTOMERNO>>", typDebtor.DebtorNo)
         .Subject = Replace(.Subject, "<<CUSTOMERNAME>>", typDebtor.DebtorName)
 
-        .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.NumField1)
-        .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.NumField1)
+        .StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
+        .GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, ManageParameters.ReturnTypes.ID)
 
         .TextField3 = strFileName
         .SendAsOneEmail = typEmailTemplate.SendAsOneEmail

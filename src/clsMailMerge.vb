@@ -66,7 +66,7 @@ Public Class clsMailMerge : Implements IDisposable
 
             ' The enum value itself is the search key here, not its configured name as in the
             ' export file lookup.
-            sDocumentTemplateType = typConnection.prmParameters.GetParamClass("EXPORT_MAILING_TYPE", ManageParameters.SearchParam_SortByTypes.Code, eMailMergeInfoType).TextField1
+            sDocumentTemplateType = typConnection.prmParameters.GetParamClass("EXPORT_MAILING_TYPE", ManageParameters.SearchParam_SortByTypes.NumField1, eMailMergeInfoType).TextField1
 
             If sDocumentTemplateType.Trim = "" Then
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, "EXPORT_MAILING_TYPE".ToString & " for [" & eMailMergeInfoType.ToString & "] cannot be found.", MsgBoxStyle.Critical)

@@ -119,6 +119,24 @@ Public Class CompanyTests
     End Sub
 
     <Fact>
+    Public Sub AChildDatabaseThatHasAParentAlreadyIsRefused()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sChildDatabase As String = TestDatabase.CreateDatabase()
+        Dim typChildConnection As clsConnectionVars = TestDatabase.Connect(sChildDatabase)
+        Assert.True(typChildConnection.dbcConnector.ExecSQL("INSERT INTO [CompanyParent] ([CompanyCode]) VALUES ('OTHER')"))
+        Dim sPassword As String = "secret"
+        Dim objCrypto As New CommonLibrary.Encryption("CommonLibrary.Encryption")
+        objCrypto.Encrypt(sPassword)
+        Dim typChild As New cls_CompanyChild With {.CompanyCode = "BNE", .IPAddress = "localhost", .DatabaseName = sChildDatabase, .UserName = "sa", .Password = sPassword}
+
+        ' The child's own database already names a parent, so the link is refused and nothing is added there.
+        Assert.False(clsCompanyChild.InsertCompanyChild(typChild, typConnection))
+        Assert.Equal(1, typChildConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [CompanyParent]").Rows.Count)
+        Assert.Equal("OTHER", clsCompanyParent.GetCompanyParent(typChildConnection).CompanyCode)
+        Assert.NotEqual("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AChildsCostCentreIsMappedToTheParentsAndNoLongerAwaitsApproval()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim sChildDatabase As String = TestDatabase.CreateDatabase()

@@ -9,8 +9,6 @@ Public Class EmailQueueTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1]) VALUES (@Param, @Code, @Code, @Enum, @Text)",
                                                        New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Enum", iEnum}, {"@Text", sTextField1}}))
         Dim lID As Long = typConnection.dbcConnector.Identity
-        ' A line status's Value holds its ID, which the status updates write into the line.
-        If sParam = "EMAILLOGDETAIL_STATUS" Then Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @ID", New Hashtable From {{"@ID", lID}}))
         Return lID
     End Function
 
@@ -35,7 +33,7 @@ Public Class EmailQueueTests
         Dim sFolder As String = PrepareQueue(typConnection)
         AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "CRM_NOTES", EnumEmailLogRunType.CRM_Notes)
         AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "CRM_NOTES", EnumEmailLogDetailRunType.CRM_Notes)
-        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", CStr(CInt(EnumEmailAndExportType.CRM_Notes)), EnumEmailAndExportType.CRM_Notes, "MAILMERGE_CRM_NOTES")
+        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CRM_NOTES", EnumEmailAndExportType.CRM_Notes, "MAILMERGE_CRM_NOTES")
         TestDatabase.AddAutoNumber(typConnection, "CRM_NOTES", "CRM_Notes", "TxnNo", "CN")
         Dim lNoteTypeID As Long = AddEnumParam(typConnection, "CRM_NOTES_TYPE", "GENERAL", 0)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
@@ -59,7 +57,8 @@ Public Class EmailQueueTests
         Assert.Equal("Reminder " & typNote.TxnNo, tblLines.Rows(0)("Subject").ToString)
         Assert.Equal("crm@example.test", tblLines.Rows(0)("Sender").ToString)
         Assert.Equal("bob@example.test", tblLines.Rows(0)("CC").ToString)
-        Assert.Equal(CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection)), CLng(tblLines.Rows(0)("StatusID")))
+        ' The line is pending as the queue reads it: by the status row's ID.
+        Assert.Equal(CLng(tblLines.Rows(0)("ID")), CLng(clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0).Rows(0)("ID")))
         Assert.Contains("Please call the customer.", tblLines.Rows(0)("Emailbody").ToString)
         Assert.Equal({"anna@example.test"}, db.GetDataSet("SELECT [EmailAddress] FROM [EmailLogLineAddress] WHERE [EmailLogLineID] = " & CLng(tblLines.Rows(0)("ID"))).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())

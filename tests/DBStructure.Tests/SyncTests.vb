@@ -24,6 +24,23 @@ Public Class SyncTests
     End Function
 
     <Fact>
+    Public Sub ASyncConfigIsFoundByItsClassAndReadBackWithItsLastGet()
+        Dim typConnection = TestDatabase.Connect()
+        Dim typConfig As New cls_SyncConfig With {.FullClassName = "DBStructure.cls_SyncConfigProcess", .GUID = Guid.NewGuid, .Active = True, .ChunkSizeGET = 10}
+        Assert.True(clsSyncConfig.InsertSyncConfig(typConfig, typConnection))
+        ' A sync run records the last batch it got.
+        typConfig.LastGetSyncGUID = Guid.NewGuid
+        Call New clsSync().UpdateLastGetSyncGUID(typConnection, typConfig)
+
+        Assert.True(clsSyncConfig.IsExist_SyncConfig("DBStructure.cls_SyncConfigProcess", typConnection))
+        Assert.False(clsSyncConfig.IsExist_SyncConfig("DBStructure.cls_SyncConfigProcess", typConnection, typConfig.ID))
+        Dim typRead As cls_SyncConfig = clsSyncConfig.Populate_SyncConfig(typConnection.dbcConnector.GetDataSet(clsSyncConfig.GetSQL_SyncConfig(typConnection, " WHERE [ID] = " & typConfig.ID)), typConnection)
+        Assert.Equal(typConfig.LastGetSyncGUID, typRead.LastGetSyncGUID)
+        Assert.Equal(10, typRead.ChunkSizeGET)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub TheAttributesDecideWhichColumnsSync()
         Dim typConnection = TestDatabase.Connect()
         Dim typConfig = LoadSyncConfig(typConnection, "DBStructure.cls_SyncConfigProcess")
