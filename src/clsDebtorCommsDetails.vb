@@ -37,13 +37,12 @@ Public Class clsDebtorCommsDetails
     Public Overloads Shared Function Populate_DebtorCommsDetails(ByVal dtsDataset As DataSet, ByVal typConnection As clsConnectionVars, Optional ByVal lRow As Long = Nothing) As cls_DebtorCommsDetails
         Dim typDeliveryDetails As New cls_DebtorCommsDetails
         Try
-            ' Only the True and False results are handled. Any other result skips both branches
-            ' and returns a blank object without reporting anything.
+            ' An empty dataset returns a blank object (no comms detail for the mailing) without reporting anything.
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
 
-                Case DBConnector.TrueFalseErrorType.True
+                Case DBConnector.TrueFalseErrorType.Error
 
-                    ' An empty dataset is reported through the connector's last error, and the
+                    ' A failed query is reported through the connector's last error, and the
                     ' returned object keeps its default values.
                     With typConnection
                         .chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, .dbcConnector.GetErrorException, MsgBoxStyle.Critical)

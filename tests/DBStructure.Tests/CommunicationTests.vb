@@ -67,6 +67,31 @@ Public Class CommunicationTests
     End Sub
 
     <Fact>
+    Public Sub APrintLayoutsTextIsKeptPerLanguage()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFormat As New cls_PrintingFormat With {.Name = "PICK_SLIP", .Report = "<REPORT>Pick slip</REPORT>", .SQL_Statement = "", .LastUpdated = Now}
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(typFormat, typConnection))
+        ' The system works in several languages.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)"))
+        clsParamVar.Reset(typConnection, "SYS_PREFERENCES")
+        ' The layout is opened again for editing, by its name.
+        typFormat = clsPrintingFormat.GetPrintingFormat(" WHERE [Name] = 'PICK_SLIP'", typConnection)
+
+        ' Edited twice in a second language: its text is kept apart, once, and the base text stays.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typFormat.Report = "<REPORT>Kommissionierschein</REPORT>"
+        Assert.True(clsPrintingFormat.UpdatePrintingFormat(typFormat, typConnection))
+        typFormat.Report = "<REPORT>Packliste</REPORT>"
+        Assert.True(clsPrintingFormat.UpdatePrintingFormat(typFormat, typConnection))
+
+        Assert.Equal("<REPORT>Packliste</REPORT>", clsPrintingFormat.GetPrintingFormat(typFormat.ID, typConnection).Report)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [PrintingFormat_ML]").Rows.Count)
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("<REPORT>Pick slip</REPORT>", clsPrintingFormat.GetPrintingFormat(typFormat.ID, typConnection).Report)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DocumentTemplateIsSavedFoundByCodeAndValidated()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typTemplate As New cls_DocumentTemplate With {.Template_Code = "OVERDUE", .Template_Name = "Overdue reminder",

@@ -162,4 +162,38 @@ Public Class EmailQueueTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DebtorStatementIsBuiltForItsPeriodAndLeftPendingForTheDebtorsAddressOfTheTemplatesType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection)
+        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "STATEMENT", EnumEmailLogRunType.Statement)
+        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "STATEMENT", EnumEmailLogDetailRunType.Statement)
+        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "DEBTOR_STATEMENT", EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT")
+        Dim lAccountsID As Long = AddEnumParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 0)
+        Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
+        Dim lDebtorID As Long = db.Identity
+        For Each typEmail In {New cls_Email With {.EmailTypeID = lAccountsID, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "accounts@acme.test"},
+                              New cls_Email With {.EmailTypeID = 0, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "info@acme.test", .IsDefault = 1}}
+            Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(typEmail, typConnection)))
+        Next
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_GL_Calendar] ([GLPeriod]) VALUES ('202603')"))
+        Dim lPeriodID As Long = db.Identity
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Statement", .TemplateForID = lMailTypeID, .Sender = "accounts@example.test", .ReceiverEmailTypeID = lAccountsID,
+                                                               .Subject = "Statement <<STATEMENTMONTH>> for <<CUSTOMERNAME>>", .Active = 1, .Filename = "<<CUSTOMERNO>>_<<STATEMENTMONTH>>", .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".RTF"), "{\rtf1\ansi Your statement is attached.}")
+
+        Assert.True(New clsEmailLog.DebtorStatement(typConnection).EmailDebtorStatement(lDebtorID, lPeriodID, "202603"))
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+
+        Dim tblLines As DataTable = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0)
+        Assert.Equal(1, tblLines.Rows.Count)
+        Assert.Equal("Statement 202603 for Acme Pty Ltd", tblLines.Rows(0)("Subject").ToString)
+        Assert.Equal("ACME_202603.pdf", db.GetDataTable("SELECT [TextField3] FROM [EmailLogLines]").Rows(0)(0).ToString)
+        Assert.Equal({"accounts@acme.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
