@@ -92,13 +92,13 @@ Public Class clsEmail_Invoice
             GC.Collect()
             GC.Collect()
 
-            Select Case clsParamVar.GetEnum(typConnection, "INVOICE_RECORD_TYPE", typInvoice.Type_InvCred)
+            Select Case clsParamVar.GetEnum(typConnection, "INVOICE_RECORD_TYPE", typInvoice.Type_InvCred, ManageParameters.ReturnTypes.NumField1)
                 Case eInvoiceRecordType.Invoice, eInvoiceRecordType.ServiceInvoice
                     typEmailTemplate = clsEmailTemplate.GetEmailTemplate(EnumEmailAndExportType.Invoice, typInvoice.ID, typConnection)
                 Case eInvoiceRecordType.CreditNotes
                     typEmailTemplate = clsEmailTemplate.GetEmailTemplate(EnumEmailAndExportType.CreditNotes, typInvoice.ID, typConnection)
                 Case Else
-                    typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_26", {CType(clsParamVar.GetEnum(typConnection, "INVOICE_RECORD_TYPE", typInvoice.Type_InvCred), eInvoiceRecordType).ToString, typInvoice.ID})), MsgBoxStyle.Critical)
+                    typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception(typConnection.chlHandler.GetMLMessage("EmailTemplate_26", {CType(clsParamVar.GetEnum(typConnection, "INVOICE_RECORD_TYPE", typInvoice.Type_InvCred, ManageParameters.ReturnTypes.NumField1), eInvoiceRecordType).ToString, typInvoice.ID})), MsgBoxStyle.Critical)
                     ' Jumps past the save, so bReturn stays False.
                     GoTo FinishOff
             End Select
@@ -202,7 +202,7 @@ FinishOff:
                 Case eInvoiceRunType.Consignment
                     Dim typInvHead As cls_FMS_InvoiceHeader
                     typInvHead = clsInvoiceHeader.GetFMS_InvoiceHeader(lInvoiceID, typConnection)
-                    Dim eRType = clsParamVar.GetEnum(typConnection, "INVOICE_RECORD_TYPE", typInvHead.Type_InvCred)
+                    Dim eRType = clsParamVar.GetEnum(typConnection, "INVOICE_RECORD_TYPE", typInvHead.Type_InvCred, ManageParameters.ReturnTypes.NumField1)
 
                     ' The credit-note check comes first. Only invoices are then split into
                     ' detailed (invoice type parameter 1) and consolidated layouts.

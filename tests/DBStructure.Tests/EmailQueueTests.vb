@@ -196,4 +196,36 @@ Public Class EmailQueueTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub InvoiceIsBuiltFromItsTemplateAndLeftPendingForItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection)
+        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
+        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE")
+        Dim lInvoiceTypeID As Long = AddEnumParam(typConnection, "INVOICE_RECORD_TYPE", "INVOICE", eInvoiceRecordType.Invoice)
+        Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
+        Dim lDebtorID As Long = db.Identity
+        Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "accounts@acme.test", .IsDefault = 1}, typConnection)))
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [Type_InvCred], [TotalAmount]) VALUES ('INV-9', @Debtor, @Type, 110)",
+                               New Hashtable From {{"@Debtor", lDebtorID}, {"@Type", lInvoiceTypeID}}))
+        Dim lInvoiceID As Long = db.Identity
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Invoice", .TemplateForID = lMailTypeID, .Sender = "accounts@example.test",
+                                                               .Subject = "Invoice <<INVOICENO>>", .Active = 1, .Filename = "INV_<<INVOICENO>>", .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".RTF"), "{\rtf1\ansi Your invoice is attached.}")
+
+        Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoice(lInvoiceID, "INV-9"))
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+
+        Dim tblLines As DataTable = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0)
+        Assert.Equal(1, tblLines.Rows.Count)
+        Assert.Equal("Invoice INV-9", tblLines.Rows(0)("Subject").ToString)
+        Assert.Equal("INV_INV-9.pdf", db.GetDataTable("SELECT [TextField3] FROM [EmailLogLines]").Rows(0)(0).ToString)
+        Assert.Equal({"accounts@acme.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
