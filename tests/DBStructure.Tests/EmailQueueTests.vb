@@ -9,8 +9,6 @@ Public Class EmailQueueTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1]) VALUES (@Param, @Code, @Code, @Enum, @Text)",
                                                        New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Enum", iEnum}, {"@Text", sTextField1}}))
         Dim lID As Long = typConnection.dbcConnector.Identity
-        ' A line status's Value holds its ID, which the status updates write into the line.
-        If sParam = "EMAILLOGDETAIL_STATUS" Then Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @ID", New Hashtable From {{"@ID", lID}}))
         Return lID
     End Function
 
@@ -35,7 +33,7 @@ Public Class EmailQueueTests
         Dim sFolder As String = PrepareQueue(typConnection)
         AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "CRM_NOTES", EnumEmailLogRunType.CRM_Notes)
         AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "CRM_NOTES", EnumEmailLogDetailRunType.CRM_Notes)
-        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", CStr(CInt(EnumEmailAndExportType.CRM_Notes)), EnumEmailAndExportType.CRM_Notes, "MAILMERGE_CRM_NOTES")
+        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CRM_NOTES", EnumEmailAndExportType.CRM_Notes, "MAILMERGE_CRM_NOTES")
         TestDatabase.AddAutoNumber(typConnection, "CRM_NOTES", "CRM_Notes", "TxnNo", "CN")
         Dim lNoteTypeID As Long = AddEnumParam(typConnection, "CRM_NOTES_TYPE", "GENERAL", 0)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
@@ -59,7 +57,8 @@ Public Class EmailQueueTests
         Assert.Equal("Reminder " & typNote.TxnNo, tblLines.Rows(0)("Subject").ToString)
         Assert.Equal("crm@example.test", tblLines.Rows(0)("Sender").ToString)
         Assert.Equal("bob@example.test", tblLines.Rows(0)("CC").ToString)
-        Assert.Equal(CLng(clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection)), CLng(tblLines.Rows(0)("StatusID")))
+        ' The line is pending as the queue reads it: by the status row's ID.
+        Assert.Equal(CLng(tblLines.Rows(0)("ID")), CLng(clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0).Rows(0)("ID")))
         Assert.Contains("Please call the customer.", tblLines.Rows(0)("Emailbody").ToString)
         Assert.Equal({"anna@example.test"}, db.GetDataSet("SELECT [EmailAddress] FROM [EmailLogLineAddress] WHERE [EmailLogLineID] = " & CLng(tblLines.Rows(0)("ID"))).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -161,6 +160,72 @@ Public Class EmailQueueTests
         Assert.Equal("accounts@acme.test", db.GetDataSet("SELECT [EmailAddress] FROM [EmailLogLineAddress] WHERE [EmailLogLineID] = @ID", New Hashtable From {{"@ID", drResent("ID")}}).Tables(0).Rows(0)(0).ToString)
         Assert.Equal(lInProgressID, fnHeaderStatus())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorStatementIsBuiltForItsPeriodAndLeftPendingForTheDebtorsAddressOfTheTemplatesType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection)
+        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "STATEMENT", EnumEmailLogRunType.Statement)
+        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "STATEMENT", EnumEmailLogDetailRunType.Statement)
+        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "DEBTOR_STATEMENT", EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT")
+        Dim lAccountsID As Long = AddEnumParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 0)
+        Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
+        Dim lDebtorID As Long = db.Identity
+        For Each typEmail In {New cls_Email With {.EmailTypeID = lAccountsID, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "accounts@acme.test"},
+                              New cls_Email With {.EmailTypeID = 0, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "info@acme.test", .IsDefault = 1}}
+            Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(typEmail, typConnection)))
+        Next
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_GL_Calendar] ([GLPeriod]) VALUES ('202603')"))
+        Dim lPeriodID As Long = db.Identity
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Statement", .TemplateForID = lMailTypeID, .Sender = "accounts@example.test", .ReceiverEmailTypeID = lAccountsID,
+                                                               .Subject = "Statement <<STATEMENTMONTH>> for <<CUSTOMERNAME>>", .Active = 1, .Filename = "<<CUSTOMERNO>>_<<STATEMENTMONTH>>", .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".RTF"), "{\rtf1\ansi Your statement is attached.}")
+
+        Assert.True(New clsEmailLog.DebtorStatement(typConnection).EmailDebtorStatement(lDebtorID, lPeriodID, "202603"))
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+
+        Dim tblLines As DataTable = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0)
+        Assert.Equal(1, tblLines.Rows.Count)
+        Assert.Equal("Statement 202603 for Acme Pty Ltd", tblLines.Rows(0)("Subject").ToString)
+        Assert.Equal("ACME_202603.pdf", db.GetDataTable("SELECT [TextField3] FROM [EmailLogLines]").Rows(0)(0).ToString)
+        Assert.Equal({"accounts@acme.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceIsBuiltFromItsTemplateAndLeftPendingForItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection)
+        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
+        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE")
+        Dim lInvoiceTypeID As Long = AddEnumParam(typConnection, "INVOICE_RECORD_TYPE", "INVOICE", eInvoiceRecordType.Invoice)
+        Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
+        Dim lDebtorID As Long = db.Identity
+        Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "accounts@acme.test", .IsDefault = 1}, typConnection)))
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [Type_InvCred], [TotalAmount]) VALUES ('INV-9', @Debtor, @Type, 110)",
+                               New Hashtable From {{"@Debtor", lDebtorID}, {"@Type", lInvoiceTypeID}}))
+        Dim lInvoiceID As Long = db.Identity
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Invoice", .TemplateForID = lMailTypeID, .Sender = "accounts@example.test",
+                                                               .Subject = "Invoice <<INVOICENO>>", .Active = 1, .Filename = "INV_<<INVOICENO>>", .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".RTF"), "{\rtf1\ansi Your invoice is attached.}")
+
+        Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoice(lInvoiceID, "INV-9"))
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+
+        Dim tblLines As DataTable = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0)
+        Assert.Equal(1, tblLines.Rows.Count)
+        Assert.Equal("Invoice INV-9", tblLines.Rows(0)("Subject").ToString)
+        Assert.Equal("INV_INV-9.pdf", db.GetDataTable("SELECT [TextField3] FROM [EmailLogLines]").Rows(0)(0).ToString)
+        Assert.Equal({"accounts@acme.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
     End Sub
 
 End Class
