@@ -1756,6 +1756,8 @@ Friend Module TSqlBatch
         End While
         Dim iParen = NextSignificant(lst, iEnd)
         If lst(iEnd).Kind = TokenKind.Word AndAlso iParen >= 0 AndAlso lst(iParen).IsSymbol("(") Then iEnd = MatchingParen(lst, iParen)
+        ' f() OVER (...): a window function, no plain term.
+        If NextSignificant(lst, iEnd) >= 0 AndAlso lst(NextSignificant(lst, iEnd)).IsWord("OVER") Then Return -1
         Return iEnd
     End Function
 

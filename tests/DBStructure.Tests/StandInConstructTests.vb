@@ -43,10 +43,11 @@ Public Class StandInConstructTests
     End Sub
 
     ''' <summary>A report (with its builder and task schedule) over the sales orders' view listing their numbers.</summary>
-    Private Shared Function SeedOrderReport(ByVal typConnection As clsConnectionVars, ByVal sName As String) As cls_DWZ_Report
+    Private Shared Function SeedOrderReport(ByVal typConnection As clsConnectionVars, ByVal sName As String, Optional ByVal typVirtualField As cls_DWZ_Builder_Field = Nothing) As cls_DWZ_Report
         Dim typBuilder As New cls_DWZ_Builder With {.Name = sName, .Description = "Sales orders"}
         typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "_ivSales", .ViewAlias = "S", .ViewOrder = 1, .JoinType = cls_DWZ_Builder_View.eJoinType.None})
         typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "OrderNo", .FieldAlias = "Order", .FieldOrder = 1, .IncludeInSearch = DBConnector.YesNoType.Yes})
+        If typVirtualField IsNot Nothing Then typBuilder.Fields.Add(typVirtualField)
         Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
         Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = sName, .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}
         Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
@@ -68,6 +69,23 @@ Public Class StandInConstructTests
         Dim sText As String = Text.Encoding.UTF8.GetString(stmExport.ToArray())
         Assert.Equal({"Order", "SO0001", "SO0002"}, sText.TrimStart(ChrW(&HFEFF)).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
         Assert.Equal("Orders.csv", sAttachmentName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReportFieldAddsARunningTotalToANumber()
+        ' A virtual field x + SUM(...) OVER (...): the + stays SQLite's own, around the whole window aggregate.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrders(typConnection)
+        Dim typRunning As New cls_DWZ_Builder_Field With {.Name = "Running", .FieldAlias = "Running", .FieldOrder = 2, .IsVirtual = DBConnector.YesNoType.Yes,
+                                                          .VirtualString = "100 + SUM(LEN([S].[OrderNo])) OVER (ORDER BY [S].[OrderNo])", .SqlDataType = cls_DWZ_Builder_Field.enumSQLDataType.int}
+        Dim typReport As cls_DWZ_Report = SeedOrderReport(typConnection, "Orders", typRunning)
+        Dim stmExport As New IO.MemoryStream
+
+        Assert.True(New clsDWZ_Common(typConnection).BuildExportDocument(clsDWZ_Report.GetDWZReport(typReport.ID, typConnection), eEmailAttachFileType.CSV, stmExport, "", ""))
+
+        Dim sText As String = Text.Encoding.UTF8.GetString(stmExport.ToArray())
+        Assert.Equal({"Order,Running", "SO0001,106", "SO0002,112"}, sText.TrimStart(ChrW(&HFEFF)).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
