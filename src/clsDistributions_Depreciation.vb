@@ -18,7 +18,7 @@ Public Class clsDistributions_Depreciation
                                                  Optional bHasSummary As Boolean = False, _
                                                  Optional ByVal sCategoryDesc As String = "") As Boolean
 
-        ' Stays False on every early exit, including Exit Try.
+        ' Stays False on every early exit.
         Dim bolRetValue As Boolean = False
         Try
             Dim typAMSDistribution As New cls_AMSDistribution
@@ -103,11 +103,11 @@ Public Class clsDistributions_Depreciation
                             'call the server module to get distribution detail based on AMS-specific settings
                             lstDistributionDetail = gcsiClient.GeneralLedger.GetDistributionDetail_Depreciation(lDocTypeID, lPreviewJournalHeaderID, lGLPeriodID, dtMaxDate, typAMSDistribution)
 
-                            ' A Nothing result stops the whole run and the function returns
-                            ' False.
+                            ' A Nothing result stops the whole run, rolls back the journal and
+                            ' the function returns False.
                             If lstDistributionDetail Is Nothing Then
                                 bolRetValue = False
-                                Exit Try
+                                Exit For
                             End If
                             sSQL = ""
                             For j = 0 To lstDistributionDetail.Count - 1

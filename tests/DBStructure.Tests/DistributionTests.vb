@@ -271,4 +271,26 @@ Public Class DistributionTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DepreciationRunWithoutLedgerLinesLeavesNoJournalOrOpenTransaction()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        Try
+            Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+            AddParam(typConnection, "JOURNAL_TYPE", "DEPR", 18)
+            AddParam(typConnection, "DOCUMENT_REF_TYPE", "DEPR", 17)
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
+            ' A row without an expense account: the client's ledger gives it no lines.
+            Dim dtvDepreciation As New DataView(typConnection.dbcConnector.GetDataTable("SELECT [ID], [AssetID], [BookDepr], 2 AS [CategoryID], 0 AS [GLAccountID], 0 AS [GLLocationID], [DeprDate] FROM [AMS_Depreciation]"))
+
+            Assert.False(clsDistributions_Depreciation.GenerateDistributions(dtvDepreciation, 0, lPeriodID, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection))
+
+            ' The preview journal header is rolled back, not left in a transaction still open.
+            Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_JournalHeader]").Rows.Count)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
 End Class

@@ -299,7 +299,9 @@ Public Class PayablesTests
             Return Nothing
         End Function
         Public Function GetDistributionDetail_Depreciation(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, dtMaxDate As Date, typAMSDistribution As cls_AMSDistribution) As List(Of cls_FMS_DistributionDetail) Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_Depreciation
-            ' The asset's depreciation expense against its accumulated depreciation, GL account 15.
+            ' The asset's depreciation expense against its accumulated depreciation, GL account 15;
+            ' no lines for a row without an expense account.
+            If typAMSDistribution.GLAccountID < 1 Then Return Nothing
             Dim lstLines As New List(Of cls_FMS_DistributionDetail) From {New cls_FMS_DistributionDetail With {.GL_AccountID = typAMSDistribution.GLAccountID, .GL_LocationID = typAMSDistribution.GLLocationID, .Amount = CDec(typAMSDistribution.Amount)},
                                                                         New cls_FMS_DistributionDetail With {.GL_AccountID = 15, .GL_LocationID = typAMSDistribution.GLLocationID, .Amount = -CDec(typAMSDistribution.Amount)}}
             For Each typDetail As cls_FMS_DistributionDetail In lstLines
