@@ -212,6 +212,8 @@ Public Class PayablesTests
         Implements ClientSpecificInterface.iGeneralLedger
         ''' <summary>The GL location of the trade creditors account (none unless a test sets one).</summary>
         Public TradeCreditorsLocationID As Long
+        ''' <summary>Whether the ledger has service tax and tax accounts (23 and 24, location 1).</summary>
+        Public ServiceTax As Boolean
         Public Function SetTradeCreditor_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeCreditor_GLDetails
             lGLAccountID = 22
             lGLLocationID = TradeCreditorsLocationID
@@ -224,13 +226,19 @@ Public Class PayablesTests
             Return False
         End Function
         Public Function SetCreditorTax_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCreditorTax_GLDetails
-            Return False
+            ' The tax account 24 at location 1 when a test sets ServiceTax (none otherwise).
+            If Not ServiceTax Then Return False
+            lGLAccountID = 24 : lGLLocationID = 1
+            Return True
         End Function
         Public Function SetCreditorDisc_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCreditorDisc_GLDetails
             Return False
         End Function
         Public Function SetCreditorService_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCreditorService_GLDetails
-            Return False
+            ' The service tax account 23 at location 1 when a test sets ServiceTax (none otherwise).
+            If Not ServiceTax Then Return False
+            lGLAccountID = 23 : lGLLocationID = 1
+            Return True
         End Function
         Public Function SetCredPayment_WTax_GLAccountID_GLLocationID(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetCredPayment_WTax_GLAccountID_GLLocationID
             Return False
@@ -445,6 +453,50 @@ Public Class PayablesTests
             Assert.Equal({"Freight", "GST"}, typRead.InvoiceDistributions.Select(Function(d) d.Description).OrderBy(Function(d) d).ToArray())
             Assert.Equal(3, clsCreditorInvoiceDistribution.GetCreditorInvoiceDistributions(typInvoice.ID, typConnection).Length)
             Assert.Equal("MSCU1234567", Assert.Single(clsCreditorInvoiceContainer.GetCreditorInvoiceContainers_GenericList(typInvoice.ID, typConnection)).ContainerNo)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PostedServiceInvoiceIsConvertedToATaxInvoiceWithItsTaxOnTheTaxAccount()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger With {.ServiceTax = True}}, typConnection)
+        Try
+            AddAutoNumber(typConnection, clsAutoNumber.CreditorServiceInvoice, "FMS_CreditorInvoice", "InvoiceNo", "CS")
+            Dim lYearID As Long
+            Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
+            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
+            AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [IsMerchant], [CurrentBalance]) VALUES ('C001', 'Bolt Supplies', 1, 0)"))
+            Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
+            ' A service invoice: 100.00 freight and 10.00 tax held on the service tax account until the tax invoice comes.
+            Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(lCreditorID)
+            typInvoice.AdjustNoteFlag = eCreditorInvoiceRecType.ServiceInvoice
+            typInvoice.NettAmount = 110
+            typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .Description = "Freight", .Amount = 100},
+                                               New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 23, .GL_LocationID = 1, .Description = "Service tax", .Amount = 10},
+                                               New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 22, .Description = "Trade creditors", .Amount = -110}}
+            Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+            Assert.True(New clsCreditorInvoiceUpdate(typConnection).UpdateInvoice(Nothing, typInvoice.ID, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+            Dim lTaxInvoiceID As Long
+
+            Assert.True(clsCreditor_ServiceInvoiceConversion.ConvertServiceInvoiceToTaxInvoice(typInvoice.ID, #3/20/2026#, lTaxInvoiceID, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typTaxInvoice As cls_FMS_CreditorInvoice = clsCreditorInvoice.GetFMS_CreditorInvoice(lTaxInvoiceID, typConnection, False, True)
+            Assert.Equal(DBConnector.YesNoType.Yes, typTaxInvoice.InvoiceUpdated)
+            Assert.Equal(typConnection.prmParameters.GetParamID("CREDITOR_INVOICE_TYPE", ManageParameters.SearchParam_Types.Code, "MAN", ManageParameters.SearchParam_SortByTypes.ID), typTaxInvoice.DocReferenceTypeID)
+            Assert.Equal(#3/20/2026#, typTaxInvoice.InvoiceDate)
+            Assert.Equal(1, typTaxInvoice.InvoiceDistributions.Where(Function(d) d.GL_AccountID = 24 AndAlso d.Amount = 10).Count)
+            Assert.Equal(0, typTaxInvoice.InvoiceDistributions.Where(Function(d) d.GL_AccountID = 23).Count)
+            ' The service invoice is reversed by a posted credit note and marked converted.
+            Dim typService As cls_FMS_CreditorInvoice = clsCreditorInvoice.GetFMS_CreditorInvoice(typInvoice.ID, typConnection, False)
+            Assert.Equal(DBConnector.YesNoType.Yes, typService.FlagField3)
+            Dim rowCredit As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [GrossAmount], [InvoiceUpdated] FROM [FMS_CreditorInvoice] WHERE [AdjustNoteInvoiceID] = " & typInvoice.ID).Rows)
+            Assert.Equal(-110D, CDec(rowCredit("GrossAmount")))
+            Assert.Equal(110.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             Mod_GlobalVariables.Initialise(Nothing, typConnection)
