@@ -293,4 +293,43 @@ Public Class DistributionTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub StockIssueIsDistributedFromInventoryToItsDocumentTypesAccountAndItsValueRecorded()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+        Dim lInventoryMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "INVENTORY_VALUE", 0)
+        Dim lIssueMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "OTHER_ISSUE", 0)
+        Dim lJournalTypeID As Long = AddParam(typConnection, "JOURNAL_TYPE", "STOCK", 30)
+        ' The stock document type (its ID is the rows' DocumentType): journal type, and the GL matrix of its account.
+        Dim lDocTypeID As Long = AddParam(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", "OTHER_ISSUE", lJournalTypeID)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [ID] = @ID", New Hashtable From {{"@MatrixID", lIssueMatrixID}, {"@ID", lDocTypeID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'STORE_STOCK_VALUE_IN_GL', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger With {.WarehouseLocationID = 3,
+            .MatrixAccounts = New Dictionary(Of Long, Long) From {{lInventoryMatrixID, 14}, {lIssueMatrixID, 71}}}}, typConnection)
+        Try
+            ' The stock screen's row: 10 of product 7 issued at 2.50 from warehouse 1, nothing distributed yet.
+            Dim dtlRows As New DataTable
+            For Each sColumn As String In {"DistributionID", "ProductID", "DocumentID", "DocumentType", "Quantity", "ProductCost", "IsReversed", "DistributedAmount", "WarehouseID"}
+                dtlRows.Columns.Add(sColumn, GetType(Decimal))
+            Next
+            dtlRows.Columns.Add("DocumentDate", GetType(Date))
+            dtlRows.Rows.Add(0, 7, 55, lDocTypeID, 10, 2.5, 0, 0, 1, Today)
+            Dim lstJournalIDs As New List(Of Long)
+
+            Assert.True(New clsDistributions_Inventory().GenerateDistributions(dtlRows, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
+            Assert.Equal(lJournalTypeID, typJournal.JournalTypeID)
+            Assert.Equal(lPeriodID, typJournal.GL_PeriodID)
+            Assert.Equal(25.0, typJournal.Amount)
+            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [GL_LocationID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [Amount]")
+            Assert.Equal({"71:3:-25", "14:3:25"}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0)) & ":" & CLng(r(1)) & ":" & CDec(r(2)).ToString("0.##")).ToArray())
+            Dim rowStock As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ProductID], [DocumentID], [DistributedAmount] FROM [WMS_StockDistribution]").Rows)
+            Assert.Equal(25D, CDec(rowStock("DistributedAmount")))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
 End Class

@@ -214,6 +214,9 @@ Public Class PayablesTests
         Public TradeCreditorsLocationID As Long
         ''' <summary>Whether the ledger has service tax and tax accounts (23 and 24, location 1).</summary>
         Public ServiceTax As Boolean
+        ''' <summary>The GL location of every warehouse, and the GL account of each GL matrix (by its GL_MATRIX_NAME ID); none unless a test sets them.</summary>
+        Public WarehouseLocationID As Long
+        Public MatrixAccounts As New Dictionary(Of Long, Long)
         Public Function SetTradeCreditor_GLDetails(ByRef lGLAccountID As Long, ByRef lGLLocationID As Long) As Boolean Implements ClientSpecificInterface.iGeneralLedger.SetTradeCreditor_GLDetails
             lGLAccountID = 22
             lGLLocationID = TradeCreditorsLocationID
@@ -263,13 +266,13 @@ Public Class PayablesTests
             Return False
         End Function
         Public Function GetWarehouseLocationID(lWarehouseID As Long) As Long Implements ClientSpecificInterface.iGeneralLedger.GetWarehouseLocationID
-            Return 0
+            Return WarehouseLocationID
         End Function
         Public Function GetSalesLocationID(lOperatingDepotID As Long) As Long Implements ClientSpecificInterface.iGeneralLedger.GetSalesLocationID
             Return 0
         End Function
         Public Function GetGLMatrixAccount(lGLMatrixAccountID As Long) As Long Implements ClientSpecificInterface.iGeneralLedger.GetGLMatrixAccount
-            Return 0
+            Return If(MatrixAccounts.ContainsKey(lGLMatrixAccountID), MatrixAccounts(lGLMatrixAccountID), 0)
         End Function
         Public Function GetDistributionDetail_CashReceipt(lDocTypeID As Long, lJournalHeaderID As Long, lGLPeriodID As Long, typCashReceipt As cls_FMS_CashReceiptsHeader) As cls_FMS_DistributionDetail() Implements ClientSpecificInterface.iGeneralLedger.GetDistributionDetail_CashReceipt
             ' Each line paid off trade debtors, the whole receipt into the bank.
