@@ -413,13 +413,13 @@ Public Class clsSendSMS
             If lConsignmentID <= 0 Then Return False
 
             Dim lSMSLogStatusID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", 1)
-            Dim lDocID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 41)
+            Dim lDocID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 41, ManageParameters.ReturnTypes.NumField1)
 
 
             ' Only the template's existence is checked here, not whether it is active.
             If clsSMSTemplate.GetSMSTemplate("WHERE TemplateForID = " & lDocID, typConnection).ID = 0 Then Return False
 
-            Dim lDocumentTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 41)
+            Dim lDocumentTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 41, ManageParameters.ReturnTypes.NumField1)
 
             If lDocumentTypeID <= 0 Then
                 Return False
@@ -449,14 +449,14 @@ Public Class clsSendSMS
             If lConsignmentID <= 0 Then Return False
 
             Dim cSMSTemplate As cls_SMSTemplate
-            Dim lDocID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 41)
+            Dim lDocID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 41, ManageParameters.ReturnTypes.NumField1)
             cSMSTemplate = clsSMSTemplate.GetSMSTemplate("WHERE TemplateForID = " & lDocID, typConnection)
 
             If cSMSTemplate.ID = 0 Then Return False
 
             If cSMSTemplate.Active = YesNoType.No Then Return False
 
-            Dim lDocumentTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 41)
+            Dim lDocumentTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 41, ManageParameters.ReturnTypes.NumField1)
             Dim lstRecipients As New List(Of String)
 
             ' Recipients are resolved first with log ID -1, so no log is created for a consignment
