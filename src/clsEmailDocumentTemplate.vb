@@ -1138,9 +1138,9 @@ Public Class clsEmailDocumentTemplate
         Try
             Dim lExportMailTypeID As Long
 
-            ' Finds the EXPORT_MAILING_TYPE parameter whose Code matches the enum. No Active
+            ' Finds the EXPORT_MAILING_TYPE parameter whose NumField1 matches the enum. No Active
             ' filter is applied below, so inactive templates count as existing.
-            lExportMailTypeID = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eTemplateForType, ManageParameters.ReturnTypes.Code, False)
+            lExportMailTypeID = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eTemplateForType, ManageParameters.ReturnTypes.NumField1, False)
             If lExportMailTypeID < 1 Then Exit Function
 
             If GetEmailTemplate(" WHERE EmailTemplate.TemplateForID = " & lExportMailTypeID.ToString, typConnection).ID > 0 Then

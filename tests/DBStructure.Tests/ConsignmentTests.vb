@@ -260,7 +260,7 @@ Public Class ConsignmentTests
         TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "PREDELIVERY", EnumEmailLogDetailRunType.PreDeliveryConfirmation)
         TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', @Code, 'Pre-delivery confirmation', @Enum)",
-                                New Hashtable From {{"@Code", CStr(CInt(EnumEmailAndExportType.PreDeliveryConfirmation))}, {"@Enum", CInt(EnumEmailAndExportType.PreDeliveryConfirmation)}}))
+                                New Hashtable From {{"@Code", "PREDELIVERY_CONFIRM"}, {"@Enum", CInt(EnumEmailAndExportType.PreDeliveryConfirmation)}}))
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(New cls_EmailDocumentTemplate With {.TemplateName = "Pre-delivery", .TemplateForID = dbc.Identity, .Sender = "dispatch@example.test", .Subject = "Please confirm", .Active = 1, .Filename = "", .DefaultPath = ""}, typConnection))
         ' A receiver with a default e-mail address, and a manifest carrying one of its customer orders back to it.
         Assert.True(dbc.ExecSQL("INSERT INTO [SenderReceiver] ([Code], [Name], [PreDeliveryConfirmation]) VALUES ('R1', 'Bolt Traders', 1)"))
