@@ -117,13 +117,14 @@ Public Class AdvancedTextBox
     Private Function GetParamDetails(ByRef lID As Long, ByRef sCode As String, ByRef sDescription As String, eSearch As eSearchField) As Boolean
         Try
             Dim dbc = CentralHandler.DatabaseObject
-            Dim sSQL As String = "SELECT [ID], [Code], [Description] FROM [Param] WHERE [Param] = " & dbc.Str2SQL(ParamName) & " AND "
+            Dim sSQL As String = "SELECT [ID], [Code], [Description] FROM [Param] WHERE [Param] = @ParamName AND "
+            Dim oValue As Object
             Select Case eSearch
-                Case eSearchField.ID : sSQL &= "[ID] = " & lID.ToString
-                Case eSearchField.Code : sSQL &= "[Code] = " & dbc.Str2SQL(sCode)
-                Case Else : sSQL &= "[Description] = " & dbc.Str2SQL(sDescription)
+                Case eSearchField.ID : sSQL &= "[ID] = @Value" : oValue = lID
+                Case eSearchField.Code : sSQL &= "[Code] = @Value" : oValue = sCode
+                Case Else : sSQL &= "[Description] = @Value" : oValue = sDescription
             End Select
-            Dim dtsParam As DataSet = dbc.GetDataSet(sSQL)
+            Dim dtsParam As DataSet = dbc.GetDataSet(sSQL, New Hashtable From {{"@ParamName", ParamName}, {"@Value", oValue}})
             If dtsParam Is Nothing OrElse dtsParam.Tables.Count = 0 Then Throw dbc.GetErrorException
             If dtsParam.Tables(0).Rows.Count <> 1 Then Return False
             With dtsParam.Tables(0).Rows(0)

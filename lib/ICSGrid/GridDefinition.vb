@@ -24,8 +24,8 @@ Friend Class GridDefinition
     ''' <summary>Reads the definition; Nothing after reporting the error when the database fails.</summary>
     Public Shared Function Load(sName As String, dbcConnector As DBConnector.iDatabaseInterface, chlHandler As CentralHandlerLibrary.Handler) As GridDefinition
         Dim typDefinition As New GridDefinition With {.Name = sName}
-        Dim dtsSQL = dbcConnector.GetDataSet("SELECT [SQL_Statement], [Order_By] FROM [SQL_Statements] WHERE [Name] = " & dbcConnector.Str2SQL(sName))
-        Dim dtsCols = If(dtsSQL Is Nothing, Nothing, dbcConnector.GetDataSet("SELECT * FROM [GridInfo] WHERE [Name] = " & dbcConnector.Str2SQL(sName) & " ORDER BY [Position]"))
+        Dim dtsSQL = dbcConnector.GetDataSet("SELECT [SQL_Statement], [Order_By] FROM [SQL_Statements] WHERE [Name] = @Name", New Hashtable From {{"@Name", sName}})
+        Dim dtsCols = If(dtsSQL Is Nothing, Nothing, dbcConnector.GetDataSet("SELECT * FROM [GridInfo] WHERE [Name] = @Name ORDER BY [Position]", New Hashtable From {{"@Name", sName}}))
         If dtsCols Is Nothing Then
             chlHandler?.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             Return Nothing
