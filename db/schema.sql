@@ -14526,4 +14526,10 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMER
     'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[TotalAmount], (SELECT COUNT(*) FROM [TMS_Consignment] WHERE [TMS_Consignment].[InvoiceID] = [fms_invoiceheader].[ID]) AS [ConsignmentCount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
     'Consignment invoice summary mail merge')
 GO
+-- ==== Transport's fleet, diaries, report designer, registers and tyres: tables, functions and stored statements ====
+
+-- ==== Printing and print layouts: tables, functions and stored statements ====
+
+-- ==== The shared classes (codes, files, SMS, employees, preferences, ...): tables, functions and stored statements ====
+
 -- ==== End of the schema ====
