@@ -28,7 +28,7 @@ Public Class clsPreInvoice_PurchaseCredit
             Dim sSQL As String = ""
 
             'Set the Invoiced Status ID global variable 
-            If _lInvoicedStatusID = 0 Then _lInvoicedStatusID = Val(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, 5, SearchParam_SortByTypes.NumField1))
+            If _lInvoicedStatusID = 0 Then _lInvoicedStatusID = Val(typConnection.prmParameters.GetParamID("PURCHASE_CREDIT_FIN_STATUS", ManageParameters.SearchParam_Types.NumField1, ePurchaseCreditFinStatus.Invoiced, SearchParam_SortByTypes.ID))
 
             ' The credit is loaded only when none is passed or its ID is 0. A passed credit is
             ' used as is, including its lines and extra charges. Because the parameter is ByRef,
@@ -195,8 +195,8 @@ Public Class clsPreInvoice_PurchaseCredit
             If _lInvoiceTypeID = 0 Then
                 ' Both IDs are loaded only when _lInvoiceTypeID is 0, so _lPurchaseCreditTypeID is
                 ' never loaded on its own.
-                _lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, eInvoiceRecordType.Invoice, SearchParam_SortByTypes.NumField1))
-                _lPurchaseCreditTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.NumField1, eInvoiceRunType.PurchaseCredit, SearchParam_SortByTypes.NumField1))
+                _lInvoiceTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RECORD_TYPE", ManageParameters.SearchParam_Types.NumField1, eInvoiceRecordType.Invoice, SearchParam_SortByTypes.ID))
+                _lPurchaseCreditTypeID = Val(typConnection.prmParameters.GetParamID("INVOICE_RUN_TYPE", ManageParameters.SearchParam_Types.NumField1, eInvoiceRunType.PurchaseCredit, SearchParam_SortByTypes.ID))
             End If
 
             If _sExtraCharge = "" Then _sExtraCharge = typConnection.prmParameters.GetParamID("TRANSLATIONS", ManageParameters.SearchParam_Types.Code, "Extra Charge", SearchParam_SortByTypes.Description)

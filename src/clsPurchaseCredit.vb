@@ -8,8 +8,9 @@ Imports DBConnector
 Public Class clsPurchaseCredit
 
     ''' <summary>
-    ''' The credit's header alone, or an empty credit (ID 0) when there is no such row. A failed
-    ''' read is reported.
+    ''' The credit's header with the party charged: the customer (ChargedID is the debtor) when
+    ''' Charged is Customer, else the supplier; or an empty credit (ID 0) when there is no such
+    ''' row. A failed read is reported.
     ''' </summary>
     Public Shared Function GetPurchaseCredit(ByVal lPurchaseCreditID As Long, ByVal typConnection As clsConnectionVars) As cls_PurchaseCredit
         Dim typPurchaseCredit As New cls_PurchaseCredit
@@ -18,6 +19,13 @@ Public Class clsPurchaseCredit
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsData)
                 Case TrueFalseErrorType.False
                     typPurchaseCredit = Populate_PurchaseCredit(dsData.Tables(0).Rows(0))
+                    With typPurchaseCredit
+                        If .Charged = ePurchaseCreditCharged.Customer Then
+                            .Customer = clsDebtor.GetDebtor(.ChargedID, typConnection, True, False)
+                        Else
+                            .Supplier = clsCreditor.GetCreditor(If(.SupplierID > 0, .SupplierID, .ChargedID), typConnection, True)
+                        End If
+                    End With
                 Case TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End Select
@@ -28,9 +36,8 @@ Public Class clsPurchaseCredit
     End Function
 
     ''' <summary>
-    ''' The header with everything a print needs: the lines, the extra charges, the packages, the
-    ''' receiver's address, and the party charged: the customer (ChargedID is the debtor) when
-    ''' Charged is Customer, else the supplier.
+    ''' The header and its party charged (GetPurchaseCredit) with everything a print needs: the
+    ''' lines, the extra charges, the packages and the receiver's address.
     ''' </summary>
     Public Shared Function GetPurchaseCreditDetails(ByVal lPurchaseCreditID As Long, ByVal typConnection As clsConnectionVars) As cls_PurchaseCredit
         Dim typPurchaseCredit As cls_PurchaseCredit = GetPurchaseCredit(lPurchaseCreditID, typConnection)
@@ -59,12 +66,6 @@ Public Class clsPurchaseCredit
                 If .PackageLines Is Nothing Then .PackageLines = New List(Of cls_PurchaseCreditPackage)
 
                 If .ReceiverAddressID > 0 Then clsAddress.GetAddress(typConnection, .ReceiverAddressID, .ReceiverAddress)
-
-                If .Charged = ePurchaseCreditCharged.Customer Then
-                    .Customer = clsDebtor.GetDebtor(.ChargedID, typConnection, True, False)
-                Else
-                    .Supplier = clsCreditor.GetCreditor(If(.SupplierID > 0, .SupplierID, .ChargedID), typConnection, True)
-                End If
             End With
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)

@@ -2,7 +2,7 @@
 Public Class PromptPaymentTests
 
     ''' <summary>A payment of 110.00 (10.00 of it tax) to a plumber, by cheque 000100 of a new bank account.</summary>
-    Private Shared Function NewPayment(ByVal typConnection As clsConnectionVars, ByRef lChequeID As Long) As cls_FMS_PromptPayment
+    Friend Shared Function NewPayment(ByVal typConnection As clsConnectionVars, ByRef lChequeID As Long) As cls_FMS_PromptPayment
         Dim lAvailableID As Long = AddParam(typConnection, "CHEQUE_STATUS", "AVAILABLE", 1)
         AddParam(typConnection, "CHEQUE_STATUS", "RESERVED", 2)
         AddParam(typConnection, "CHEQUE_STATUS", "USED", 3)
