@@ -289,4 +289,52 @@ Partial Public Class FinanceJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub InvoiceLineIsFoundByItsIDAndByItsInvoicesNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/12/2026#, .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110, .ExchangeRate = 1}
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 110, .LineID = 1, .Notes = "Storage"}}
+        typInvoice.InvoiceDistributions = {}
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim lLineID As Long = Assert.Single(clsInvoiceLines.GetInvoiceLines(typInvoice.ID, typConnection)).ID
+
+        Dim typLine As cls_FMS_InvoiceLines = clsInvoiceLines.GetFMS_InvoiceLines(lLineID, typConnection)
+        Assert.Equal(typInvoice.ID, typLine.InvoiceHeaderID)
+        Assert.Equal("Storage", typLine.Notes)
+        Dim lID As Long = 0, sInvoiceNo As String = "INV0001", sCustomer As String = ""
+        Assert.True(New clsInvoiceLines().GetDetails(lID, sInvoiceNo, sCustomer, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal(lLineID, lID)
+        Assert.Equal("Acme Stores", sCustomer)
+        sInvoiceNo = ""
+        Assert.True(New clsInvoiceLines().GetDetails(lID, sInvoiceNo, sCustomer, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler))
+        Assert.Equal("INV0001", sInvoiceNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PromptPaymentLinesAreGivenForItsChequeAsPaidDocuments()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        ' The parameters in the order PromptPaymentTests adds them: the payment statuses are kept for the process.
+        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
+        AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
+        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lChequeID As Long
+        Dim typPayment As cls_FMS_PromptPayment = PromptPaymentTests.NewPayment(typConnection, lChequeID)
+        typPayment.StatusID = lEnteredID
+        Assert.True(clsPromptPayment.InsertFMS_PromptPayment(typPayment, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim rowLine As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable(clsPromptPaymentLine.GetSQL_AutoChequeLines(typPayment.ID, typConnection)).Rows.Cast(Of DataRow)())
+
+        Assert.Equal("INV 55", rowLine("DocumentNo").ToString())
+        Assert.Equal("Leak repair", rowLine("Description").ToString())
+        Assert.Equal(110D, CDec(rowLine("OriginalAmount")))
+        Assert.Equal(-110D, CDec(rowLine("AmountPaid")))
+        Assert.Equal(#3/10/2026#, CDate(rowLine("OriginalDate")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
