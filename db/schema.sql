@@ -14531,5 +14531,13 @@ GO
 -- ==== Printing and print layouts: tables, functions and stored statements ====
 
 -- ==== The shared classes (codes, files, SMS, employees, preferences, ...): tables, functions and stored statements ====
+-- Employee type codes per parameter list (cls_CodeList.SetValues reads them by ParamID, in code order).
+CREATE TABLE [Employee_Types] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [Code] NVARCHAR(255) NOT NULL DEFAULT '',
+    [Description] NVARCHAR(255) NOT NULL DEFAULT '',
+    [ParamID] INT NOT NULL DEFAULT 0
+)
+GO
 
 -- ==== End of the schema ====

@@ -1,0 +1,229 @@
+''' <summary>
+''' The shared classes (issue 18, other.tsv): employees, code lists, client and system preferences, time card
+''' details, driver questions, numbers in words, ... each run from its public calls on the stand-in.
+''' </summary>
+Public Class SharedClassJobsTests
+
+    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
+        Dim colParameters As New Hashtable
+        For i As Integer = 0 To oValues.Length - 1
+            colParameters.Add("@p" & i, oValues(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    <Fact>
+    Public Sub AnEmployeeIsSavedWithAddressAndContactsAndRenamedInASecondLanguage()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typEmployee As New cls_Employee With {.EmployeeNo = "E100", .Name = "Jo Smith", .SalesmanID = 7, .CardNumber = "C-1", .MaxDiscount = 12.5}
+        typEmployee.EmployeeAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
+        typEmployee.TelephoneNumbers = {New cls_Telephone With {.TelephoneNo = "02 9999 0000", .IsDefault = 1}}
+        typEmployee.EmailAddresses = {New cls_Email With {.EmailAddress = "jo@example.com", .IsDefault = 1}}
+
+        Assert.True(clsEmployee.InsertEmployee(typEmployee, typConnection))
+        Assert.True(clsEmployee.IsExist_Employee("E100", 0, typConnection))
+        Assert.False(clsEmployee.IsExist_Employee("E100", typEmployee.ID, typConnection))
+        Dim typRead As cls_Employee = clsEmployee.GetEmployee(typEmployee.ID, typConnection)
+        Assert.Equal("Jo Smith", typRead.Name)
+        Assert.Equal(12.5, typRead.MaxDiscount)
+        Assert.Equal("Springfield", typRead.EmployeeAddress.Suburb)
+        Assert.Equal("02 9999 0000", typRead.TelephoneNumbers.Single().TelephoneNo)
+        Assert.Equal("jo@example.com", typRead.EmailAddresses.Single().EmailAddress)
+        Assert.Equal(7L, clsEmployee.GetSalesmanID(typEmployee.ID, typConnection))
+
+        ' The system works in several languages.
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)")
+        clsParamVar.Reset(typConnection, "SYS_PREFERENCES")
+        ' Renamed while working in a second language: the base name stays, the second language reads the new one.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typRead.Name = "Johanna Schmidt"
+        Assert.True(clsEmployee.UpdateEmployee(typRead, ICS_Enums.enumFormOpeningMode.FormMode_EDIT, typConnection))
+        Assert.Equal("Johanna Schmidt", clsEmployee.GetEmployee(typEmployee.ID, typConnection).Name)
+        Assert.True(clsEmployee_ML.IsExist_Employee_ML(typRead.ID, 2, typConnection))
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("Jo Smith", clsEmployee.GetEmployee(typEmployee.ID, typConnection).Name)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnEmployeeTypeListIsLoadedAndSearched()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each sCode In {"SALES", "DRIVER"}
+            Add(typConnection, "INSERT INTO [Employee_Types] ([Code], [Description], [ParamID]) VALUES (@p0, @p0, 5)", sCode)
+        Next
+        Dim lstCodes As New cls_CodeList
+        Dim dbcData As New DBConnector.clsDataConnection With {.dbcConnector = typConnection.dbcConnector, .chlHandler = typConnection.chlHandler}
+
+        lstCodes.SetValues(dbcData, 5)
+        Assert.Equal({"DRIVER", "SALES"}, lstCodes.lstCode.Select(Function(c) c.Code).ToArray)
+        Dim typDriver As cls_Code = lstCodes.Get_CodeForCode("DRIVER")
+        Assert.Same(typDriver, lstCodes.Get_CodeForID(typDriver.ID))
+        ' A code clashes with another entry, never with itself.
+        Assert.True(lstCodes.SearchDuplicate("DRIVER", 0))
+        Assert.False(lstCodes.SearchDuplicate("DRIVER", typDriver.ID))
+        ' A list with no entries holds one placeholder.
+        lstCodes.SetValues(dbcData, 6)
+        Assert.Equal(1L, lstCodes.lstCode.Single().ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AClientPreferenceIsSavedReadAndItsDefaultLookedUp()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "DELIVERY", 0)
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'EXCLUDE_WEEKENDS', 'Exclude weekends', @p0, 1)", lGroupID)
+        Dim lYesID As Long = TestDatabase.AddParam(typConnection, "YESNO", "YES", 1)
+        Dim lNoID As Long = TestDatabase.AddParam(typConnection, "YESNO", "NO", 0)
+        Dim typPreference As New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "EXCLUDE_WEEKENDS", .DefaultID = lYesID, .DefaultCode = "YES"}
+
+        Assert.True(clsClientPreferences.InsertClientPreferences(typPreference, typConnection))
+        Dim typRead As cls_ClientPreferences = clsClientPreferences.GetClientPreferences(" WHERE [FieldName] = 'EXCLUDE_WEEKENDS'", typConnection)
+        Assert.Equal(lYesID, typRead.DefaultID)
+        Assert.Equal(typRead.ID, clsClientPreferences.GetClientPreferencesDataview(typConnection, lGroupID).Cast(Of DataRowView).Single()("ID"))
+        Assert.Equal(lYesID, clsClientPreferences.GetClientPrefDefaultID("EXCLUDE_WEEKENDS", typConnection))
+        Assert.Equal(DBConnector.YesNoType.Yes, clsClientPreferences.GetClientPrefYesNo("EXCLUDE_WEEKENDS", typConnection))
+
+        typRead.DefaultID = lNoID
+        Assert.True(clsClientPreferences.UpdateClientPreferences(typRead, typConnection))
+        Assert.Equal(lNoID, clsClientPreferences.GetClientPreferences(typRead.ID, typConnection).DefaultID)
+        Assert.Equal(DBConnector.YesNoType.No, clsClientPreferences.GetClientPrefYesNo("EXCLUDE_WEEKENDS", typConnection, DBConnector.YesNoType.Yes))
+        ' A preference nobody set gives the caller's default.
+        Assert.Equal(DBConnector.YesNoType.Yes, clsClientPreferences.GetClientPrefYesNo("NOT_SET", typConnection, DBConnector.YesNoType.Yes))
+        Assert.Equal(0L, clsClientPreferences.GetClientPrefDefaultID("NOT_SET", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ATimeCardsDetailsAreSavedListedChangedAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each dteStart In {#2026-03-02 08:00#, #2026-03-02 13:00#}
+            Assert.True(clsTimeCardDetail.InsertMFG_TimeCardDetail(New cls_MFG_TimeCardDetail With {.TimeCardID = 4, .StartDateTime = dteStart, .EndDateTime = dteStart.AddHours(4), .EnteredByID = 2, .EnteredDate = Now}, typConnection))
+        Next
+
+        Dim lstDetails As List(Of cls_MFG_TimeCardDetail) = clsTimeCardDetail.GetMFG_TimeCardDetails(" WHERE [TimeCardID] = 4 ORDER BY [StartDateTime]", typConnection)
+        Assert.Equal({#2026-03-02 12:00#, #2026-03-02 17:00#}, lstDetails.Select(Function(d) d.EndDateTime).ToArray)
+        lstDetails(1).EndDateTime = #2026-03-02 16:30#
+        Assert.True(clsTimeCardDetail.UpdateMFG_TimeCardDetail(lstDetails(1), typConnection))
+        Assert.Equal(#2026-03-02 16:30#, clsTimeCardDetail.GetMFG_TimeCardDetail(lstDetails(1).ID, typConnection).EndDateTime)
+        Assert.True(clsTimeCardDetail.DeleteMFG_TimeCardDetail(lstDetails(0), False, typConnection))
+        Assert.Equal(lstDetails(1).ID, clsTimeCardDetail.GetMFG_TimeCardDetails(" WHERE [TimeCardID] = 4", typConnection).Single().ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADriverQuestionIsSavedFoundByCodeAndChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsQuestion.InsertTMS_Question(New cls_TMS_Question With {.Code = "TYRES", .Question = "Tyres checked?", .ExpectedAnswer = "Y", .AnswerRequiredFlag = DBConnector.YesNoType.Yes}, typConnection))
+
+        Dim typRead As cls_TMS_Question = clsQuestion.GetTMS_Question(" WHERE [Code] = 'TYRES'", typConnection)
+        Assert.Equal("Tyres checked?", typRead.Question)
+        Assert.True(clsQuestion.IsExist_TMS_Question("TYRES", 0, typConnection))
+        Assert.False(clsQuestion.IsExist_TMS_Question("TYRES", typRead.ID, typConnection))
+        Dim lID As Long, sCode As String = "TYRES", sDescription As String = ""
+        Assert.True(New clsQuestion().GetDetails(lID, sCode, sDescription, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal(typRead.ID, lID)
+        typRead.IncorrectPrompt = "Check the tyres first"
+        Assert.True(clsQuestion.UpdateTMS_Question(typRead, typConnection))
+        Assert.Equal("Check the tyres first", clsQuestion.GetTMS_Question(typRead.ID, typConnection).IncorrectPrompt)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnAmountIsWrittenInWords()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sWords() As String = {"Zero", "One", "Two", "Three", "Four", "Five", "Six", "Seven", "Eight", "Nine", "Ten", "Eleven", "Twelve", "Thirteen", "Fourteen", "Fifteen", "Sixteen", "Seventeen", "Eighteen", "Nineteen"}
+        For i As Integer = 0 To sWords.Length - 1
+            TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", sWords(i), i)
+        Next
+        For Each kv In {New KeyValuePair(Of String, Integer)("Twenty", 20), New KeyValuePair(Of String, Integer)("Thirty", 30), New KeyValuePair(Of String, Integer)("Hundred", 100), New KeyValuePair(Of String, Integer)("Thousand", 1000), New KeyValuePair(Of String, Integer)("Million", 1000000)}
+            TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", kv.Key, kv.Value)
+        Next
+
+        Assert.Equal("One Thousand, Two Hundred and Thirty Four Dollars and Five Cents", clsNumberInWords.Words_Money(1234.05D, typConnection, True))
+        Assert.Equal("Two Million and Thirteen", clsNumberInWords.Words_Integer(2000013, typConnection))
+        Assert.Equal("One Dollar and Zero Cents", clsNumberInWords.Words_Money(1D, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStoredImageIsSavedFoundByNameReplacedAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typImage As New cls_Images With {.Name = "PDF_ICON", .ImageContent = {1, 2, 3}, .Width = 16, .Height = 16, .Filename = "pdf.png", .EnteredByID = 2}
+
+        Assert.True(clsImages.InsertImages(typImage, typConnection))
+        Dim typRead As cls_Images = clsImages.GetImages(" WHERE [Name] = 'PDF_ICON'", typConnection)
+        Assert.Equal(New Byte() {1, 2, 3}, typRead.ImageContent)
+        Assert.True(clsImages.IsExist_Images("PDF_ICON", 0, typConnection))
+        Assert.False(clsImages.IsExist_Images("PDF_ICON", typRead.ID, typConnection))
+        typRead.ImageContent = {4, 5}
+        typRead.Width = 32
+        Assert.True(clsImages.UpdateImages(typRead, typConnection))
+        Assert.Equal(New Byte() {4, 5}, clsImages.GetImages(typRead.ID, typConnection).ImageContent)
+        Assert.True(clsImages.DeleteImage(typRead.ID, typConnection))
+        Assert.Equal(0L, clsImages.GetImages(typRead.ID, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnImageIsScaledToItsDocumentFrameAndCombined()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim imgSquare As New Drawing.Bitmap(100, 100)
+
+        ' With no size set for its document type, an image is kept in the default frame (1280 x 1024) as JPEG.
+        Dim imgStored As Drawing.Image = clsImages.BytesToImage(clsImages.ImageToBytes(imgSquare, eImageDocType.ProductSalesGroup, typConnection), typConnection)
+        Assert.Equal(New Drawing.Size(1024, 1024), imgStored.Size)
+        Assert.Equal(Drawing.Imaging.ImageFormat.Jpeg.Guid, imgStored.RawFormat.Guid)
+        ' Fitted into a frame it keeps its shape, centred; two images side by side take both widths.
+        Assert.Equal(New Drawing.Size(40, 20), clsImages.GetResizedImage(imgSquare, 20, 40, typConnection).Size)
+        Assert.Equal(New Drawing.Size(120, 100), clsImages.CombineImages(imgSquare, New Drawing.Bitmap(20, 10), eCombineImageMethod.Horizontal, typConnection).Size)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProofOfDeliveryIsSavedWithItsImageAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim clsServer As New FileServerStandIn
+        typConnection.chlHandler.ServerInterface = clsServer
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
+        Dim lPodID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "POD", eConsignOperStatus.POD)
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')")
+        Dim typPOD As New cls_POD With {.ConsignmentID = lConsignmentID, .ConsignmentNo = "CN000001", .ActualDeliveryDate = #2026-03-02#, .ActualDeliveryTime = #2026-03-02 14:30#,
+                                        .PhysicalStatusID = lPodID, .PODImageFilename = "signature.png", .PODImage = New Drawing.Bitmap(30, 10)}
+
+        Assert.True(clsPOD.SavePOD(typPOD, "", False, typConnection))
+        ' The signature is kept on the server under the consignment's name.
+        Assert.Equal("POD_CN000001_1.png", Assert.Single(clsServer.SavedFiles).Filename)
+        Dim typRead As cls_POD = clsPOD.GetPODDetail(lConsignmentID, typConnection)
+        Assert.Equal(#2026-03-02 14:30#, typRead.ActualDeliveryTime)
+        Assert.Equal(lPodID, typRead.PhysicalStatusID)
+        ' Kept at the POD size, in its shape.
+        Assert.Equal(3, typRead.PODImage.Width \ typRead.PODImage.Height)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASenderReceiversNameIsKeptPerLanguage()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typParty As New cls_SenderReceiver With {.Code = "BOLT", .Name = "Bolt Traders", .ContactPerson = "Jo"}
+        typParty.Address = New cls_Address With {.Address = "9 High Street", .Suburb = "Maitland", .Postcode = "2320"}
+        Assert.True(clsSenderReceiver.InsertSenderReceiver(typParty, typConnection))
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)")
+        clsParamVar.Reset(typConnection, "SYS_PREFERENCES")
+
+        ' Renamed twice in a second language: one row of that language, the base name kept.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        Dim typRead As cls_SenderReceiver = clsSenderReceiver.GetSenderReceiver(typParty.ID, typConnection)
+        typRead.Name = "Bolt Handel"
+        Assert.True(clsSenderReceiver.UpdateSenderReceiver(typRead, typConnection))
+        typRead.Name = "Bolt Handel GmbH"
+        Assert.True(clsSenderReceiver.UpdateSenderReceiver(typRead, typConnection))
+        Assert.True(clsSenderReceiver_ML.IsExist_SenderReceiver_ML(typParty.ID, 2, typConnection))
+        Assert.Equal("Bolt Handel GmbH", clsSenderReceiver.GetSenderReceiver(typParty.ID, typConnection).Name)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [SenderReceiver_ML]").Rows.Count)
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("Bolt Traders", clsSenderReceiver.GetSenderReceiver(typParty.ID, typConnection).Name)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
