@@ -14531,6 +14531,20 @@ GO
 -- ==== Printing and print layouts: tables, functions and stored statements ====
 
 -- ==== The shared classes (codes, files, SMS, employees, preferences, ...): tables, functions and stored statements ====
+-- Stored statement grdStockPutawayProduct (clsPutAwayLine.GetPutAwayLines): the product lines of a put-away (%PutAwayID%),
+-- every column Populate_WMS_PutAwayLine reads, with the product and unit the grid shows (%LangID%) and its tick column (%IsSelected%).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdStockPutawayProduct',
+    'SELECT %IsSelected% AS [IsSelected], PAL.[ID], PAL.[PutAwayID], PAL.[PrincipalID], PAL.[ProductID], Product.[Code] AS [ProductCode],
+        CASE WHEN Product_ML.[ID] IS NULL THEN Product.[LongDescription] ELSE Product_ML.[LongDescription] END AS [ProductDescription],
+        PAL.[UOMID], UOM.[Code] AS [UOMCode], PAL.[StockQty], PAL.[PickedQty]
+    FROM [WMS_PutAwayLine] PAL
+    LEFT JOIN [Product] ON Product.[ID] = PAL.[ProductID]
+    LEFT JOIN [Product_ML] ON (Product_ML.[ProductID] = Product.[ID] AND Product_ML.[LanguageID] = %LangID%)
+    LEFT JOIN [Param] UOM ON UOM.[ID] = PAL.[UOMID]
+    WHERE PAL.[PutAwayID] = %PutAwayID%',
+    'PAL.[ID]', 0, 0, 0, 0, 0, 'The product lines of one put-away', 'Put-away products')
+GO
 -- Employee type codes per parameter list (cls_CodeList.SetValues reads them by ParamID, in code order).
 CREATE TABLE [Employee_Types] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

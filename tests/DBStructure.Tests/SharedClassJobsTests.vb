@@ -226,4 +226,94 @@ Public Class SharedClassJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APutAwaysProductLinesAreSavedWithItAndListed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_PUTAWAY', 'Putaway', 'WMS_PutAway', 'PutAwayNo', 'PA', '', 4, 1)")
+        Dim lBoltID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('BOLT', 'Bolt')")
+        Dim lNutID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('NUT', 'Nut')")
+        Dim typPutAway As New cls_WMS_PutAway With {.WarehouseID = 1, .PutAwayDate = Today}
+        typPutAway.Lines.Add(New cls_WMS_PutAwayLine With {.ProductID = lBoltID, .StockQty = 36})
+        typPutAway.Lines.Add(New cls_WMS_PutAwayLine With {.ProductID = lNutID, .StockQty = 12, .PickedQty = 12})
+
+        Assert.True(clsPutAway.InsertWMS_PutAway(typPutAway, False, typConnection))
+        Dim dtvLines As DataView = clsPutAwayLine.GetPutAwayLines(typPutAway.ID, typConnection)
+        Assert.Equal({"BOLT", "NUT"}, dtvLines.Cast(Of DataRowView).Select(Function(r) r("ProductCode").ToString).ToArray)
+        Assert.Equal(12D, clsPutAwayLine.Populate_WMS_PutAwayLine(dtvLines, typConnection, 1).PickedQty)
+        ' Saved again with one line left, the put-away keeps that line alone.
+        typPutAway.Lines.RemoveAt(0)
+        Assert.True(clsPutAway.UpdateWMS_PutAway(typPutAway, False, typConnection))
+        Assert.Equal(lNutID, clsPutAwayLine.Populate_WMS_PutAwayLine(clsPutAwayLine.GetPutAwayLines(typPutAway.ID, typConnection), typConnection).ProductID)
+        Assert.Single(clsPutAwayLine.GetPutAwayLines(typPutAway.ID, typConnection).Cast(Of DataRowView))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The parameter classes keep their list in a Shared field, loaded once from the first database a process uses.</summary>
+    Private Shared Sub ForgetLists(ParamArray typClasses() As Type)
+        For Each typClass As Type In typClasses
+            For Each typField As Reflection.FieldInfo In typClass.GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Where(Function(f) f.FieldType Is GetType(DataView))
+                typField.SetValue(Nothing, Nothing)
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub TheCostIntervalAndTelephoneTypesAreFoundByNumberAndByID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ForgetLists(GetType(clsCostDisplayMethodVar), GetType(clsIntervalVar), GetType(clsTelephoneVar))
+        Dim lLandedID As Long = TestDatabase.AddParam(typConnection, "COST_DISPLAY_METHOD", "LANDED", EnumCostDiplayMethod.LastLandedCost)
+        Dim lPurchaseID As Long = TestDatabase.AddParam(typConnection, "COST_DISPLAY_METHOD", "PURCHASE", EnumCostDiplayMethod.LastPurchaseCost)
+        Dim lWeekID As Long = TestDatabase.AddParam(typConnection, "INTERVAL", "WEEK", EnumIntervalType.Week)
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [FlagField2], [FlagField1]) VALUES ('TELEPHONE_TYPE', 'FAX', 'Fax', 5, @p0)", TelephoneType.Fax)
+        Dim lFaxID As Long = typConnection.dbcConnector.Identity()
+
+        Assert.Equal(lPurchaseID.ToString, clsCostDisplayMethodVar.GetValue(EnumCostDiplayMethod.LastPurchaseCost, typConnection))
+        Assert.Equal(EnumCostDiplayMethod.LastLandedCost, clsCostDisplayMethodVar.GetEnumValue(lLandedID, typConnection))
+        Assert.Equal("WEEK", clsIntervalVar.GetValue(EnumIntervalType.Week, typConnection, ManageParameters.ReturnTypes.Code))
+        Assert.Equal(EnumIntervalType.Week, clsIntervalVar.GetEnumValue(lWeekID, typConnection))
+        Assert.Equal("5", clsTelephoneVar.GetValue(TelephoneType.Fax, typConnection, ManageParameters.ReturnTypes.FlagField2))
+        Assert.Equal(TelephoneType.Fax, clsTelephoneVar.GetEnumValue(lFaxID, typConnection))
+        ' An ID that is none of theirs gives the first member (0) or no value.
+        Assert.Equal(CType(0, EnumIntervalType), clsIntervalVar.GetEnumValue(lFaxID, typConnection))
+        Assert.Equal("", clsIntervalVar.GetValue(EnumIntervalType.Month, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SystemPreferencesAreReadAsTextNumberAndYesNo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ForgetLists(GetType(clsSystemPreferences))
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1]) VALUES ('SYS_PREFERENCES', 'CLIENT', 'Client', 'Acme Freight', 2.5)")
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYS_PREFERENCES', 'CN_Debtor_Notes', 'Debtor notes', 1)")
+
+        Assert.Equal("Acme Freight", clsSystemPreferences.GetSystemPreferences(clsSystemPreferencesCode.CLIENT, ManageParameters.ReturnTypes.TextField1, typConnection))
+        Assert.Equal(2.5D, clsSystemPreferences.GetSystemPreferences_ReturnDecimal(clsSystemPreferencesCode.CLIENT, ManageParameters.ReturnTypes.NumField1, typConnection))
+        Assert.Equal(2L, clsSystemPreferences.GetSystemPreferences_ReturnLong(clsSystemPreferencesCode.CLIENT, ManageParameters.ReturnTypes.NumField1, typConnection))
+        Assert.Equal(DBConnector.YesNoType.Yes, clsSystemPreferences.GetSystemPreferences_ReturnYesNo(clsSystemPreferencesCode.Consignment_Debtor_Notes, ManageParameters.ReturnTypes.NumField1, typConnection))
+        ' A preference nobody set reads empty, 0 and No.
+        Assert.Equal("", clsSystemPreferences.GetSystemPreferences_ReturnString(clsSystemPreferencesCode.LATEST_UPDATE_URL, ManageParameters.ReturnTypes.TextField1, typConnection))
+        Assert.Equal(DBConnector.YesNoType.No, clsSystemPreferences.GetSystemPreferences_ReturnYesNo(clsSystemPreferencesCode.VALIDATE_DIMENSION, ManageParameters.ReturnTypes.NumField1, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnExportTypesFileNameAndFolderAreFoundAndAFileNameIsMadeFromItsMask()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', @p0)", EnumEmailAndExportType.Invoice)
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [FlagField1]) VALUES ('EXPORT_FILE_INFO', 'INVOICE', 'exports', 'INV_<InvoiceNo>_<InvoiceDate,yyyyMMdd>.pdf', 1)")
+        clsParamVar.Reset(typConnection, "EXPORT_MAILING_TYPE")
+
+        Dim typInfo As cls_ExportFileInfo = clsExportFileInfo.GetExportFileInfo(EnumEmailAndExportType.Invoice, typConnection)
+        Assert.Equal("exports", typInfo.Path)
+        Assert.True(typInfo.ShowSaveAsDialog)
+        Dim dtbInvoice As New DataTable
+        dtbInvoice.Columns.Add("InvoiceNo", GetType(String))
+        dtbInvoice.Columns.Add("InvoiceDate", GetType(Date))
+        dtbInvoice.Rows.Add("IN0042", #2026-03-02#)
+        Assert.Equal("INV_IN0042_20260302.pdf", clsFormat.FormatFileName(typConnection, typInfo.Filename, dtbInvoice.Rows(0)))
+        ' A type with no file set gives no file details.
+        Assert.Equal("", clsExportFileInfo.GetExportFileInfo(EnumEmailAndExportType.Consignment_Created_Alert, typConnection).Path & "")
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
