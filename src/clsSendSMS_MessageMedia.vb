@@ -266,7 +266,7 @@ Public Class clsSendSMS_MessageMedia
         ' skipped.
         If Not (lngTypeID = 0 Or lngManifestID = 0 Or lngManifestLineID = 0) Then
 
-            Dim ExpType As EnumEmailAndExportType = clsParamVar.GetEnum(typConnection, "EXPORT_MAILING_TYPE", lngTypeID)
+            Dim ExpType As EnumEmailAndExportType = clsParamVar.GetEnum(typConnection, "EXPORT_MAILING_TYPE", lngTypeID, ManageParameters.ReturnTypes.NumField1)
             Select Case ExpType
 
                 ' Started alerts use status 1 when sent and 0 when failed.
