@@ -230,7 +230,6 @@ Friend Class clsManualInvoicePrint
 
         Try
             If sFilename <> "" Then
-                typConnection.chlHandler.Err_Handler(sPdfOutputFolder, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 
                 Dim hshValues As New Hashtable
                 Dim strReportName As String = ""

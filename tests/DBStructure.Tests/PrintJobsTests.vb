@@ -1,0 +1,288 @@
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' The printouts of receipts, quotes, requests, manual invoices and summaries to PDF, laid out from their
+''' print format parameters (a section a Code, its layout in TextField4, its height in NumField1 and the page
+''' height in NumField2) or from a named print layout; and the report header texts; on the stand-in database.
+''' </summary>
+Public Class PrintJobsTests
+
+    Private Shared Function PdfPageCount(sFile As String) As Integer
+        Return Regex.Matches(File.ReadAllText(sFile, System.Text.Encoding.GetEncoding(28591)), "/Type\s*/Page(?![s\w])").Count
+    End Function
+
+    Private Shared Function NewFolder() As String
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintJobsTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+        Return sFolder
+    End Function
+
+    ''' <summary>Adds one section of a print format parameter.</summary>
+    Private Shared Sub AddSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@Format, @Section, @Section, @Layout, @Height, @PageHeight, @Now)",
+                                                       New Hashtable From {{"@Format", sFormat}, {"@Section", sSection}, {"@Layout", sLayout}, {"@Height", iHeight}, {"@PageHeight", iPageHeight}, {"@Now", Now}}))
+    End Sub
+
+    ''' <summary>The company's details, saved as the suite saves them.</summary>
+    Private Shared Function ConnectWithCompany() As clsConnectionVars
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
+        Dim typInfo As New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .ABN = "12 345 678 901"}
+        typInfo.PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}
+        typInfo.OperationAddress = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(typInfo, typConnection))
+        ' The user who prints is signed in, as in the suite's programs.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.dbcConnector.Identity)
+        Return typConnection
+    End Function
+
+    ''' <summary>The number words that an amount of one dollar is spelt from (the words are kept for the process once read).</summary>
+    Private Shared Sub AddNumberWords(typConnection As clsConnectionVars)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
+    End Sub
+
+    <Fact>
+    Public Sub AManualInvoicePrintsToPdfForItsEmailAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
+        Dim lInvoiceID As Long = dbc.Identity
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %InvoiceNo%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
+        Dim sFolder As String = NewFolder()
+
+        ' No designed form is set up, so the invoice goes to the manual invoice printout (clsManualInvoicePrint).
+        Assert.True(clsEmail_Invoice.PrintSingleInvoice(lInvoiceID, enumICSFormsReportItem.Fin_DebtorManualInvoice, sFolder, "INV0001.pdf", typConnection))
+
+        Assert.Equal(1, PdfPageCount(sFolder & "INV0001.pdf"))
+        Assert.Equal(1, CInt(dbc.GetDataSet("SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ACashReceiptPrintsToPdfWithItsDebtorAndLines()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lInvoiceDocTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lPaymentTypeID As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "EFT", ePaymentType.EFT_Manual)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES ('INV0001', '2026-03-10', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))
+        Dim lInvoiceID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [PaymentMethodID], [TotalAmount]) VALUES ('RC0001', '', '', '2026-03-15', @DebtorID, @PaymentTypeID, 1)",
+                                New Hashtable From {{"@DebtorID", lDebtorID}, {"@PaymentTypeID", lPaymentTypeID}}))
+        Dim lReceiptID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocTypeID, @InvoiceID, 1)",
+                                New Hashtable From {{"@ReceiptID", lReceiptID}, {"@DocTypeID", lInvoiceDocTypeID}, {"@InvoiceID", lInvoiceID}}))
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% %DebtorName% %PaymentMethod% %TotalAmount%</LABEL>", 20, 100)
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo% %Amount%</LABEL>", 8)
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalAmountWords%</LABEL></REPORT>", 10)
+        AddNumberWords(typConnection)
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsPrintCashReceipt.PrintCashReceiptToPDF(lReceiptID, sFolder, "RC0001.pdf", typConnection))
+
+        Assert.Equal(1, PdfPageCount(sFolder & "RC0001.pdf"))
+        Dim sPages() As String = New clsPrintCashReceipt(clsCashReceipt.GetCashReceiptDetail(lReceiptID, typConnection), typConnection).PrintDocument(False)
+        Assert.Contains(">Receipt RC0001 Acme Stores EFT ", sPages(0))
+        Assert.Contains(">INV0001 ", sPages(0))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AReportHeaderNamesItsCodeRangeAndDates()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dtpFrom As New AdvancedTextBox.StdDatePicker With {.ShowCheckBox = True, .Checked = True, .Value = #3/1/2026#, .Tag = "d"}
+        Dim dtpTo As New AdvancedTextBox.StdDatePicker With {.ShowCheckBox = True, .Checked = False, .Value = #3/31/2026#}
+
+        Assert.Equal("From:A1 - Alpha To:B2 - Beta", clsReportHeaderFunctions.FromToHeaderString(typConnection, "A1", "B2", "Alpha", "Beta", "From", "To"))
+        Assert.Equal("From:A1 - Alpha", clsReportHeaderFunctions.FromToHeaderString(typConnection, "A1", "A1", "Alpha", "Alpha", "From", "To"))
+        Assert.Equal("To:B2 -", clsReportHeaderFunctions.FromToHeaderString(typConnection, "", "B2", "", "", "From", "To"))
+        Assert.Equal("Invoice date from " & #3/1/2026#.ToString("d"), clsReportHeaderFunctions.GenerateDateStringFromToPlusDateTypeCombo(dtpFrom, dtpTo, "Invoice date", "from", "to", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASalesQuotePrintsToPdf()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D012', 'Harbour Traders')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
+        Dim lProductID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [Description], [ConversionQty]) VALUES (@ProductID, 'Carton', 12)", New Hashtable From {{"@ProductID", lProductID}}))
+        Dim lCartonID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 4, 500)", New Hashtable From {{"@ProductID", lProductID}}))
+        Dim typQuote As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = lDebtorID, .CustomerReference = "RFQ-12", .WarehouseID = 4,
+                                                 .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
+        typQuote.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 12.5}}
+        typQuote.SalesOrderExtraCharges = {}
+        Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
+        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %OrderNo% %CustomerName%</LABEL>", 20, 100)
+        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %QtyOrdered%</LABEL>", 8)
+        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsSalesQuotePrint.PrintQuoteToPDF(typQuote.ID, sFolder, "SQ0001.pdf", typConnection))
+
+        Assert.Equal(1, PdfPageCount(sFolder & "SQ0001.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseRequestPrintsToPdf()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_REQUEST", "PurchaseRequest", "RequestNo", "PR")
+        Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True,
+                                                        .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
+        typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
+        Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Request %RequestNo%</LABEL>", 20, 100)
+        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductDesc% %Quantity%</LABEL>", 8)
+        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
+        Dim sFolder As String = NewFolder()
+
+        Dim bPrinted As Boolean
+        Using objPrint As New clsPrintPurchaseRequest(clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection), typConnection)
+            bPrinted = objPrint.PrintPurchaseRequestToPDF(typRequest.ID, sFolder, "PR0001.pdf", typConnection)
+        End Using
+
+        Assert.True(bPrinted)
+        Assert.Equal(1, PdfPageCount(sFolder & "PR0001.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub APromptPaymentPrintsToPdf()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [Amount], [PaymentRef], [PaymentDate], [DateEntered], [Notes], [DDEFT_BankAccountName], [DDEFTBSB], [DDEFTAccountNo], [DDEFTLodgementReference], [TaxID], [CompBranch]) VALUES ('PP0001', 'Quick Plumbing', 1, '000100', '2026-03-12', '2026-03-12', '', '', '', '', '', '', '')"))
+        Dim lPaymentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPaymentLine] ([PromptPaymentID], [Reference], [Description], [Amount], [GSTAmount], [InvoiceDate]) VALUES (@ID, 'INV 55', 'Washer', 1, 0, '2026-03-10')", New Hashtable From {{"@ID", lPaymentID}}))
+        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Payment %PaymentNo% %PayeeName%</LABEL>", 20, 100)
+        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "InvoiceLineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Reference% %Amount%</LABEL>", 8)
+        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
+        AddNumberWords(typConnection)
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsPrintPromptPayment.PrintPromptPaymentToPDF(lPaymentID, sFolder, "PP0001.pdf", typConnection))
+
+        Assert.Equal(1, PdfPageCount(sFolder & "PP0001.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AWebBatchSummaryPrintsToPdfFromItsLayout()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebBatchSummary", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Web batch %WebBatchID% by %UserName%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [ID] FROM [Param] WHERE [ID] = %WebBatchID%<|END|>"}, typConnection))
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsPrintWebBatch.PrintWebBatchSummaryToPDF(7, sFolder, "WB7.pdf", typConnection))
+
+        Assert.Equal(1, PdfPageCount(sFolder & "WB7.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub APalletLoadPrintsToPdfWithItsPallets()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "PALLET_LOAD", "WMS_PalletLoad", "LoadNo", "PL")
+        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "PALLET_LOAD_STATUS", "ENTERED", 1)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D012', 'Harbour Traders')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo]) VALUES ('P-77')"))
+        Dim typLoad As New cls_WMS_PalletLoad With {.EnteredDate = #3/12/2026#, .StatusID = lEnteredID, .NumPallets = 1, .WarehouseID = 2, .CustomerID = lDebtorID,
+                                                    .EnteredByID = CLng(dbc.GetDataSet("SELECT [ID] FROM [User] WHERE [Username] = 'ANNA'").Tables(0).Rows(0)(0))}
+        typLoad.PalletLines.Add(New cls_WMS_PalletLoadLine With {.PackageID = dbc.Identity})
+        Assert.True(clsPalletLoad.InsertWMS_PalletLoad(typLoad, typConnection))
+        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Load %LoadNo% %CustName% by %EnteredByUserName%</LABEL>", 20, 100)
+        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "PalletLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%PalletNo% %ProductCode%</LABEL>", 8)
+        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
+        Dim sFolder As String = NewFolder()
+
+        Dim bPrinted As Boolean
+        Using objPrint As New clsPalletLoadPrint
+            bPrinted = objPrint.PrintPalletLoadToPDF(typLoad.ID, sFolder, "PL0001.pdf", typConnection)
+        End Using
+
+        Assert.True(bPrinted)
+        Assert.Equal(1, PdfPageCount(sFolder & "PL0001.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AManifestsBulkSlipGoesToItsOrdersStillBeingPicked()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim dicStatus As New Dictionary(Of Integer, Long)
+        For Each iStatus As Integer In {3, 4, 5, 6}
+            dicStatus(iStatus) = TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", "S" & iStatus, iStatus)
+        Next
+        Dim AddOrder = Function(iStatus As Integer, lSlipID As Long) As Long
+                           Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrder] ([OperationalStatusID], [BulkPickSlipID], [WarehouseID]) VALUES (@Status, @Slip, 2)", New Hashtable From {{"@Status", dicStatus(iStatus)}, {"@Slip", lSlipID}}))
+                           Return dbc.Identity
+                       End Function
+        ' Manifest 5 carries order A through its consignment's item line and order B through the consignment itself.
+        Dim lOrderA As Long = AddOrder(3, 0), lOrderB As Long = AddOrder(4, 0)
+        Dim lOrderC As Long = AddOrder(5, 9), lOrderD As Long = AddOrder(6, 9)
+        Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrderLine] ([CustomerOrderID]) VALUES (@OrderID)", New Hashtable From {{"@OrderID", lOrderA}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([CustomerOrderID]) VALUES (0)"))
+        Dim lConsignmentA As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNItemLine] ([CustomerOrderLineID]) SELECT MAX([ID]) FROM [CustomerOrderLine]"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID]) VALUES (5, @ConsignmentID, @ItemLineID)", New Hashtable From {{"@ConsignmentID", lConsignmentA}, {"@ItemLineID", dbc.Identity}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([CustomerOrderID]) VALUES (@OrderID)", New Hashtable From {{"@OrderID", lOrderB}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID]) VALUES (5, @ConsignmentID, 0)", New Hashtable From {{"@ConsignmentID", dbc.Identity}}))
+
+        Dim lstOrders As List(Of Long) = clsPrintManifestBulkSlip.GetCustOrderManifestOrders(5, typConnection).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r("CustomerOrderID"))).OrderBy(Function(l) l).ToList
+        clsPrintManifestBulkSlip.UpdatesCustomerOrderPickSlip(lstOrders, 9, typConnection)
+
+        Assert.Equal({lOrderA, lOrderB}, lstOrders)
+        ' Slip 9 moves to the manifest's orders; an order still being picked that is not on it loses the slip, a despatched one keeps it.
+        Dim dtsSlips As DataSet = dbc.GetDataSet("SELECT [ID], [BulkPickSlipID] FROM [CustomerOrder] ORDER BY [ID]")
+        Assert.Equal({9L, 9L, 0L, 9L}, dtsSlips.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r("BulkPickSlipID"))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PrintedPackageLabelsAreMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lstIDs As New List(Of Long)
+        For Each sPallet As String In {"P-1", "P-2", "P-3"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo]) VALUES (@Pallet)", New Hashtable From {{"@Pallet", sPallet}}))
+            lstIDs.Add(dbc.Identity)
+        Next
+
+        Assert.True(clsPackagePrint.UpdateIsPrintedFlag(New List(Of Long) From {lstIDs(0), lstIDs(2)}, typConnection))
+
+        Assert.Equal({1L, 0L, 1L}, dbc.GetDataSet("SELECT [IsPrinted] FROM [WMS_Package] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnAusPostLabelsCode128BarcodeHoldsOneSymbolAPairOfDigits()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Dim imgBarcode As Drawing.Image = clsBarCode.GetAusPostBarcodeImage("12345678", typConnection)
+
+        ' Standing on its side: 100 pixels wide, and 5 pixels a module along its length (plus one) for
+        ' the start, four digit pairs in set C and the check symbol of 11 modules each, and the stop of 13.
+        Assert.Equal(100, imgBarcode.Width)
+        Assert.Equal(1 + 5 * (11 + 4 * 11 + 11 + 13), imgBarcode.Height)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
