@@ -285,4 +285,71 @@ Public Class PrintJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ACashReceiptsEmailAndFileAreNamedFromItsDebtorsTemplate()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim sFolder As String = NewFolder()
+        Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
+        Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = sFolder}, typConnection))
+        ' The mailing types: the debtor's statement, whose template the receipts share, and the invoice, whose name the templates need.
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'DEBTOR_STATEMENT', 'Statement', 'Statement', @Statement, 'MAILMERGE_DEBTOR_STATEMENT')",
+                                New Hashtable From {{"@Statement", EnumEmailAndExportType.DebtorStatement}}))
+        Dim lMailTypeID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', 'Invoice', @Invoice, 'MAILMERGE_INVOICE')",
+                                New Hashtable From {{"@Invoice", EnumEmailAndExportType.Invoice}}))
+        Dim lAccountsID As Long = TestDatabase.AddParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = lAccountsID, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "accounts@acme.test"}, typConnection)))
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Receipt", .TemplateForID = lMailTypeID, .Sender = "accounts@example.test", .ReceiverEmailTypeID = lAccountsID,
+                                                               .Subject = "Receipt <<RECEIPTNO>> for <<CUSTOMERNO>>", .Active = 1, .Filename = "<<CUSTOMERNO>>_<<RECEIPTNO>>", .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".rtf"), "{\rtf1\ansi Thank you for your payment.}")
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [TotalAmount]) VALUES ('RC0001', '', '', '2026-03-15', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))
+
+        Dim typOptions As Print_Preview.PrintingOptions = clsPrintingOption.GetDebtorCashReceiptPrintingOption(dbc.Identity, typConnection)
+
+        Assert.Equal("Receipt RC0001 for D007", typOptions.Email.Subject)
+        Assert.Equal("accounts@acme.test", typOptions.Email.Receiver)
+        Assert.Contains("Thank you for your payment.", typOptions.Email.Body)
+        Assert.Equal("D007_RC0001", typOptions.ExportOptions.Filename)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ACashReceiptsLinesRunOnToANewPageUnderTheHeaderWithTheirPageNumbers()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lInvoiceDocTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [TotalAmount]) VALUES ('RC0001', '', '', '2026-03-15', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))
+        Dim lReceiptID As Long = dbc.Identity
+        For Each sInvoiceNo As String In {"INV0001", "INV0002", "INV0003"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES (@No, '2026-03-10', @DebtorID, 1)", New Hashtable From {{"@No", sInvoiceNo}, {"@DebtorID", lDebtorID}}))
+            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocTypeID, @InvoiceID, 1)",
+                                    New Hashtable From {{"@ReceiptID", lReceiptID}, {"@DocTypeID", lInvoiceDocTypeID}, {"@InvoiceID", dbc.Identity}}))
+        Next
+        ' A page of 50: the header takes 20 and a footer 10, which leaves room for two lines of 8.
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""50""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% page %PageNo% of %NumPages%</LABEL>", 20, 50)
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo%</LABEL>", 8)
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "PageFooter", "<LABEL X=""10"" Y=""40"" WIDTH=""150"" HEIGHT=""6"">continued</LABEL></REPORT>", 10)
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""40"" WIDTH=""150"" HEIGHT=""6"">%TotalAmountWords%</LABEL></REPORT>", 10)
+        AddNumberWords(typConnection)
+
+        Dim sPages() As String = New clsPrintCashReceipt(clsCashReceipt.GetCashReceiptDetail(lReceiptID, typConnection), typConnection).PrintDocument(False)
+
+        Assert.Equal(2, sPages.Length)
+        Assert.Contains(">Receipt RC0001 page 1 of 2<", sPages(0))
+        Assert.Contains(">INV0002<", sPages(0))
+        Assert.DoesNotContain(">INV0003<", sPages(0))
+        Assert.Contains(">continued<", sPages(0))
+        Assert.Contains(">Receipt RC0001 page 2 of 2<", sPages(1))
+        Assert.Contains(">INV0003<", sPages(1))
+        Assert.DoesNotContain(">continued<", sPages(1))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
