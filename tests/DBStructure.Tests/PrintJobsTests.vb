@@ -166,8 +166,8 @@ Public Class PrintJobsTests
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [Amount], [PaymentRef], [PaymentDate], [DateEntered], [Notes], [DDEFT_BankAccountName], [DDEFTBSB], [DDEFTAccountNo], [DDEFTLodgementReference], [TaxID], [CompBranch]) VALUES ('PP0001', 'Quick Plumbing', 1, '000100', '2026-03-12', '2026-03-12', '', '', '', '', '', '', '')"))
         Dim lPaymentID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPaymentLine] ([PromptPaymentID], [Reference], [Description], [Amount], [GSTAmount], [InvoiceDate]) VALUES (@ID, 'INV 55', 'Washer', 1, 0, '2026-03-10')", New Hashtable From {{"@ID", lPaymentID}}))
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Payment %PaymentNo% %PayeeName%</LABEL>", 20, 100)
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "InvoiceLineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Reference% %Amount%</LABEL>", 8)
+        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Payment %PromptPaymentNo% %PayeeName%</LABEL>", 20, 100)
+        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "InvoiceLineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Reference% %Description%</LABEL>", 8)
         AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
         AddNumberWords(typConnection)
         Dim sFolder As String = NewFolder()
@@ -175,6 +175,9 @@ Public Class PrintJobsTests
         Assert.True(clsPrintPromptPayment.PrintPromptPaymentToPDF(lPaymentID, sFolder, "PP0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "PP0001.pdf"))
+        Dim sPages() As String = New clsPrintPromptPayment(clsPromptPayment.GetFMS_PromptPayment(lPaymentID, typConnection, True), typConnection).PrintDocument(False)
+        Assert.Contains(">Payment PP0001 Quick Plumbing<", sPages(0))
+        Assert.Contains(">INV 55 Washer<", sPages(0))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
