@@ -200,7 +200,10 @@ CREATE TABLE [User] (
     [AuthorisationLevelID] INT NULL,
     [DefaultWarehouseID] INT NULL,
     [DefaultDepotID] INT NULL,
-    [SuperUser] INT NOT NULL DEFAULT 0
+    [SuperUser] INT NOT NULL DEFAULT 0,
+    [DriverID] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [PDAUserFlag] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [User_UserGroup] (
