@@ -21,7 +21,8 @@ Public Class TransportJobsTests
 
     ''' <summary>A consignment with one item (its barcode), its open planning row and its pickup line on the manifest.</summary>
     Private Shared Function AddPickup(typConnection As clsConnectionVars, sNumber As String, lManifestID As Long, lScheduledID As Long, ByRef lItemID As Long, ByRef lPlanningID As Long) As Long
-        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [DirectDeliveryFlag]) VALUES (@p0, 0)", sNumber)
+        ' A consignment as saved: its texts blank, not missing.
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [DirectDeliveryFlag], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES (@p0, 0, '', '', '', '', '')", sNumber)
         Dim lLineID As Long = Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID]) VALUES (@p0)", lConsignmentID)
         lItemID = Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Barcode]) VALUES (@p0, 1, @p1)", lLineID, sNumber & "-1")
         lPlanningID = Add(typConnection, "INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [CNItemLineID], [StatusID], [InActualFlag], [OutProposedFlag]) VALUES (@p0, @p1, @p2, 1, 1)", lConsignmentID, lItemID, lScheduledID)
@@ -29,15 +30,21 @@ Public Class TransportJobsTests
                    lManifestID, lConsignmentID, lItemID, CInt(e_ManifestType.Pickup), lScheduledID, lPlanningID)
     End Function
 
+    ''' <summary>The tracking statuses a pickup passes through; returns their IDs.</summary>
+    Private Shared Function AddTrackingStatuses(typConnection As clsConnectionVars) As Dictionary(Of e_TrackingStatus, Long)
+        Dim dicStatus As New Dictionary(Of e_TrackingStatus, Long)
+        For Each eStatus In {e_TrackingStatus.Pickup, e_TrackingStatus.Proposed, e_TrackingStatus.Ready, e_TrackingStatus.Notified, e_TrackingStatus.Active, e_TrackingStatus.Completed, e_TrackingStatus.Scheduled,
+                             e_TrackingStatus.UnableToPickup, e_TrackingStatus.PickedUp, e_TrackingStatus.PickupInProgress, e_TrackingStatus.OnManifestUTP}
+            dicStatus(eStatus) = AddCode(typConnection, "TRACKING_STATUS", eStatus.ToString, eStatus)
+        Next
+        Return dicStatus
+    End Function
+
     <Fact>
     Public Sub DevicePickupsMoveTheirLinesOnAndLogTheScansForTheDriversUser()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lDepotID As Long = TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
-        Dim dicStatus As New Dictionary(Of e_TrackingStatus, Long)
-        For Each eStatus In {e_TrackingStatus.Pickup, e_TrackingStatus.Proposed, e_TrackingStatus.Ready, e_TrackingStatus.Notified, e_TrackingStatus.Completed, e_TrackingStatus.Scheduled,
-                             e_TrackingStatus.UnableToPickup, e_TrackingStatus.PickedUp, e_TrackingStatus.PickupInProgress, e_TrackingStatus.OnManifestUTP}
-            dicStatus(eStatus) = AddCode(typConnection, "TRACKING_STATUS", eStatus.ToString, eStatus)
-        Next
+        Dim dicStatus As Dictionary(Of e_TrackingStatus, Long) = AddTrackingStatuses(typConnection)
         Dim lPickedUpScanID As Long = AddCode(typConnection, "BARCODE_SCAN_ACTION", "PICKEDUP", eBarcodeScanAction.PickedUp)
         Dim lNotPickedUpScanID As Long = AddCode(typConnection, "BARCODE_SCAN_ACTION", "NOTPICKEDUP", eBarcodeScanAction.NotPickedUp)
         Dim lClosedID As Long = TestDatabase.AddParam(typConnection, "PDA_NOT_PICKEDUP_REASON", "CLOSED", 1)
@@ -89,6 +96,33 @@ Public Class TransportJobsTests
     End Sub
 
     <Fact>
+    Public Sub RejectedDevicePickupIsTakenOffTheManifestAndWaitsForPickupAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
+        Dim dicStatus As Dictionary(Of e_TrackingStatus, Long) = AddTrackingStatuses(typConnection)
+        Dim lRefusedID As Long = TestDatabase.AddParam(typConnection, "PDA_REJECT_PICKUP_REASON", "REFUSED", 1)
+        Add(typConnection, "INSERT INTO [User] ([Username], [DriverID]) VALUES ('driver', 5)")
+        Dim lManifestID As Long = Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DriverID], [FromDepotID], [ToDepotID]) VALUES ('M1', 5, 2, 4)")
+        Dim lItemID, lPlanningID As Long
+        Dim lLineID As Long = AddPickup(typConnection, "CN000001", lManifestID, dicStatus(e_TrackingStatus.Scheduled), lItemID, lPlanningID)
+        Dim lConsignmentID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ConsignmentID] FROM [TMS_ManifestLine] WHERE [ID] = " & lLineID).Rows(0)(0))
+        ' The sender refuses the pickup; its depot has no e-mail address, so no alert goes out.
+        Dim typPOP As New cls_TMSPOP With {.DriverID = 5, .ReasonID = lRefusedID, .ReasonNote = "not ready", .ConsignmentID = lConsignmentID, .ManifestID = lManifestID, .DateTime = #3/2/2026 9:15:00 AM#}
+        Assert.True(clsTMSPOP.InsertTMS_POP(typPOP, typConnection))
+        Dim lPOPID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(clsTMSPOPCNItemLine.InsertTMS_POP_CNItemLine(New cls_TMS_POP_CNItemLine With {.POPID = lPOPID, .CNItemLineID = lItemID, .ReasonID = lRefusedID, .ManifestLineID = lLineID, .ReasonNote = "not ready"}, typConnection))
+
+        Assert.True(clsTMSPOP.ProcessPDAPickups(typConnection))
+
+        ' The line is gone and the consignment's planning row is open again, waiting for pickup; nothing was scanned.
+        Assert.Equal("0", Rows(typConnection, "SELECT COUNT(*) FROM [TMS_ManifestLine]"))
+        Assert.Equal(String.Join("|", dicStatus(e_TrackingStatus.Pickup), 0, 0), Rows(typConnection, "SELECT [StatusID], [OutActualFlag], [OutProposedFlag] FROM [TMS_ConsignmentPlanning] WHERE [ID] = " & lPlanningID))
+        Assert.Equal("0", Rows(typConnection, "SELECT COUNT(*) FROM [BarcodeScanLog]"))
+        Assert.NotEqual(Date.MinValue, clsTMSPOP.GetTMS_POP(lPOPID, typConnection).ProcessedDatetime)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ConsignmentCostsAreTotalledAndASubcontractorsInvoiceIsAddedAndReversed()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' Consignment 31's costs saved: the total is the sum of the costs; the quote of the same number keeps its own.
@@ -116,6 +150,32 @@ Public Class TransportJobsTests
         Assert.True(clsConsignmentCostUpload.SaveTMS_ConsignmentCostUploads(New List(Of cls_TMS_ConsignmentCostUpload) From {typRead}, typConnection))
         Assert.Equal(-42.5, clsConsignmentCostUpload.GetTMS_ConsignmentCostUpload(typRead.ID, typConnection).Charges)
         Assert.Equal("0", Rows(typConnection, "SELECT CAST([ImportOnForwardCost] AS INT) FROM [TMS_ConsignmentCost] WHERE [ConsignmentID] = 31"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TemplateKeepsItsExtraChargesAndPassesThemToTheDaysConsignment()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT_TEMPLATE", "TMS_ConsignmentTemplate", "Consignment_Number", "T")
+        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT", "TMS_Consignment", "Consignment_Number", "CN")
+        Dim typCharge As New cls_ExtraCharge With {.Code = "TAIL", .Description = "Tail lift", .GLAccountID = 41}
+        Assert.True(clsExtraCharge.InsertExtraCharge(typCharge, typConnection))
+        Dim typTemplate As New cls_TMS_ConsignmentTemplate With {.Code = "WEEKLY", .Description = "Weekly delivery", .ReceiverName = "Bolt Traders"}
+        typTemplate.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}
+        typTemplate.ExtraChargeLines = {New cls_TMS_ConsignmentExtraCharges With {.ChargeID = typCharge.ID, .Description = "Tail lift", .Quantity = 1, .Rate = 35, .Total = 35}}
+        Assert.True(clsConsignmentTemplate.InsertConsignment(typTemplate, typConnection), typConnection.chlHandler.GetMessageHistory())
+        ' Edited: the charge is now for two lifts; the earlier one is replaced, not kept beside it.
+        typTemplate.ExtraChargeLines = {New cls_TMS_ConsignmentExtraCharges With {.ChargeID = typCharge.ID, .Description = "Tail lift", .Quantity = 2, .Rate = 35, .Total = 70}}
+        Assert.True(clsConsignmentTemplate.UpdateConsignment(typTemplate, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal("2|70", Rows(typConnection, "SELECT CAST([Quantity] AS INT), CAST([Total] AS INT) FROM [TMS_ConsignmentTemplateExtraCharges]"))
+
+        Assert.Equal(1L, clsConsignmentTemplate.CreateConsignment(New List(Of Long) From {typTemplate.ID}, #3/16/2026#, typConnection))
+
+        Dim typMade As cls_TMS_Consignment = clsConsignment.GetConsignment(clsConsignment.FindFirstConsignment("CN0001", typConnection), typConnection)
+        clsConsignmentExtraCharge.GetConsignmentExtraCharges(typMade, typConnection)
+        Dim typMadeCharge As cls_TMS_ConsignmentExtraCharges = Assert.Single(typMade.ExtraChargeLines)
+        Assert.Equal(typCharge.ID, typMadeCharge.ChargeID)
+        Assert.Equal(70.0, typMadeCharge.Total)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -202,6 +262,88 @@ Public Class TransportJobsTests
         Finally
             ClearStatusLists()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChargeZoneEditedInAnotherLanguageIsReadInEach()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Texts are read in the user's language (the LANGCOMBO preference).
+        TestDatabase.AddParam(typConnection, "SYS_PREFERENCES", "LANGCOMBO", 0, 1)
+        Dim typZone As New cls_ChargeZone With {.Code = "MC", .Description = "Metro to country", .TransitDays = 2}
+        Assert.True(clsChargeZone.InsertChargeZone(typZone, typConnection))
+        typZone.ID = typConnection.dbcConnector.Identity()
+
+        ' Edited twice in the second language: its text is kept there, its transit days for all.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typZone.Description = "Stadt-Land"
+        typZone.TransitDays = 3
+        Assert.True(clsChargeZone.UpdateChargeZone(typZone, typConnection), typConnection.chlHandler.GetMessageHistory())
+        typZone.Description = "Stadt zu Land"
+        Assert.True(clsChargeZone.UpdateChargeZone(typZone, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.True(clsChargeZone_ML.IsExist_ChargeZone_ML(typZone.ID, 2, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable(clsChargeZone_ML.GetSQL_ChargeZone_ML(" WHERE [ChargeZoneID] = " & typZone.ID, typConnection)).Rows.Count)
+        Assert.Equal("Stadt zu Land", clsChargeZone.GetChargeZone(typZone.ID, typConnection).Description)
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Dim typRead As cls_ChargeZone = clsChargeZone.GetChargeZone(typZone.ID, typConnection)
+        Assert.Equal("Metro to country", typRead.Description)
+        Assert.Equal(3, typRead.TransitDays)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CompanyFatigueRuleIsNumberedAndChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "COMPANY_FATIGUE_RULE", "TMS_CompanyFatigueRule", "RuleNo", "C")
+        ' The company's own standard-hours rule: at most 11 hours' work in 24, with 8 hours' rest in one block.
+        Dim typRule As New cls_TMS_FatigueRule With {.FatigueSchemeID = 3, .TimePeriod = 24, .MaxWork = 11, .MinTotalRest = 8, .MinRestBlockLength = 8}
+        Assert.True(clsCompanyFatigueRule.InsertTMS_CompanyFatigueRule(typRule, typConnection))
+        Dim typRead As cls_TMS_FatigueRule = clsCompanyFatigueRule.GetTMS_CompanyFatigueRule(" WHERE [RuleNo] = 'C0001'", typConnection)
+        Assert.Equal(11.0, typRead.MaxWork)
+        Assert.Equal(3L, typRead.FatigueSchemeID)
+        typRead.MaxWork = 10
+        Assert.True(clsCompanyFatigueRule.UpdateTMS_CompanyFatigueRule(typRead, typConnection))
+        Dim typChanged As cls_TMS_FatigueRule = clsCompanyFatigueRule.GetTMS_CompanyFatigueRule(typRead.ID, typConnection)
+        Assert.Equal(10.0, typChanged.MaxWork)
+        Assert.Equal("C0001", typChanged.RuleNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SubcontractorZoneImportIsCheckedRowByRowAndItsNewSuburbAdded()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name]) VALUES ('FAST', 'Fast Trucks')")
+        Assert.True(clsSubcontractor.InsertSubcontractor(New cls_TMS_Subcontractor With {.CreditorID = typConnection.dbcConnector.Identity()}, typConnection))
+        Dim lSubcontractorID As Long = clsSubcontractor.FindFirstSubcontractor("FAST", typConnection)
+        Dim lMaitlandID As Long = Add(typConnection, "INSERT INTO [Postcode] ([Postcode], [Suburb], [Active]) VALUES ('2320', 'MAITLAND', 1)")
+        Dim lCessnockID As Long = Add(typConnection, "INSERT INTO [Postcode] ([Postcode], [Suburb], [Active]) VALUES ('2325', 'CESSNOCK', 1)")
+        Dim typZone As New cls_TMS_SubcontractorZone With {.SubcontractorID = lSubcontractorID, .Code = "HUN", .Description = "Hunter"}
+        typZone.Lines.Add(New cls_TMS_SubcontractorZoneLine With {.PostCodeID = lMaitlandID})
+        Assert.True(clsTMS_SubcontractorZone.InsertTMS_SubcontractorZone(typZone, True, typConnection))
+        ' The uploaded sheet: a new suburb for the zone, one the zone has already, an unknown subcontractor, an unknown postcode.
+        Dim tblImport As New DataTable
+        For Each sColumn As String In {"SubcontractorCode", "Code", "Description", "Suburb", "Postcode", "Error"}
+            tblImport.Columns.Add(sColumn, GetType(String))
+        Next
+        For Each sColumn As String In {"_SubcontractorID", "SubcontractorZoneID", "PostcodeID"}
+            tblImport.Columns.Add(sColumn, GetType(Long))
+        Next
+        tblImport.Rows.Add("FAST", "HUN", "Hunter", "CESSNOCK", "2325", "", 0L, 0L, 0L)
+        tblImport.Rows.Add("FAST", "HUN", "Hunter", "MAITLAND", "2320", "", 0L, 0L, 0L)
+        tblImport.Rows.Add("SLOW", "HUN", "Hunter", "CESSNOCK", "2325", "", 0L, 0L, 0L)
+        tblImport.Rows.Add("FAST", "HUN", "Hunter", "KURRI KURRI", "2327", "", 0L, 0L, 0L)
+
+        Assert.Equal(3, clsTMS_SubcontractorZoneUpload.ValidateImport(tblImport, typConnection).ErrorCount)
+
+        Assert.Equal(String.Join("|", "", lSubcontractorID, typZone.ID, lCessnockID), String.Join("|", tblImport.Rows(0)("Error"), tblImport.Rows(0)("_SubcontractorID"), tblImport.Rows(0)("SubcontractorZoneID"), tblImport.Rows(0)("PostcodeID")))
+        Assert.Contains("'MAITLAND 2320' is already used in zone 'HUN'", tblImport.Rows(1)("Error").ToString)
+        Assert.Equal(" Subcontractor 'SLOW' not found.", tblImport.Rows(2)("Error"))
+        Assert.Equal(" Postcode '2327' not found.", tblImport.Rows(3)("Error"))
+        ' The good row's suburb joins the zone.
+        Dim typNewLine As New cls_TMS_SubcontractorZoneLine With {.SubcontractorZoneID = CLng(tblImport.Rows(0)("SubcontractorZoneID")), .PostCodeID = CLng(tblImport.Rows(0)("PostcodeID"))}
+        Assert.True(clsTMS_SubcontractorZoneUpload.InsertSubcontractorZoneLines(New List(Of cls_TMS_SubcontractorZoneLine) From {typNewLine}, typConnection))
+        Assert.Equal(typZone.ID, clsTMS_SubcontractorZone.GetSubcontractorZone(lSubcontractorID, "CESSNOCK", "2325", typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
