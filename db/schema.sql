@@ -8674,6 +8674,12 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
  LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StockOrderBatchDetail].[BinLocationID]
  WHERE [StockOrderBatchDetail].[StockOrderID] = %StockOrderID%', '[StockOrderBatchDetail].[ID]', 'Stock order batch details')
 GO
+-- A product's batch in a warehouse as its look-up box shows it (clsProductWarehouseBatch.GetDetails appends its WHERE).
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('dtlProductWarehouseBatch',
+'SELECT * FROM (SELECT [WMS_ProdWHBatch].[ID] AS [ProdWHBatchID], [WMS_ProdWHBatch].[Serial_Batch], [Product].[LongDescription] AS [ProductDescription],
+ [WMS_ProdWHBatch].[ProductID], [WMS_ProdWHBatch].[WarehouseID], [WMS_ProdWHBatch].[PrincipalID]
+ FROM [WMS_ProdWHBatch] INNER JOIN [Product] ON [Product].[ID] = [WMS_ProdWHBatch].[ProductID]) AS [ProductWarehouseBatch]', '[ProdWHBatchID]', 'Product warehouse batch')
+GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdStockOrderPrePlanningLines',
 'SELECT [StockOrderPrePlanning].[ID], [StockOrderPrePlanning].[StockOrderLineID], [StockOrderPrePlanning].[BinLocationID],
  [StockOrderPrePlanning].[Qty] AS [QtyPreBooked], [StockOrderLine].[ProductID],

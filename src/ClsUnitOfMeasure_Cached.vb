@@ -48,8 +48,8 @@ Public Class clsUnitOfMeasure_Cached
                 If lTypeID < 1 Then
                     Exit Function
                 End If
-                ' The unit is found by its code being the type ID as text.
-                GetClass = typConnection.prmParameters.GetParamClass("UNIT_OF_MEASURE", ManageParameters.SearchParam_SortByTypes.ID, CStr(lTypeID))
+                ' The unit is the one whose NumField1 holds the type's ID.
+                GetClass = typConnection.prmParameters.GetParamClass("UNIT_OF_MEASURE", ManageParameters.SearchParam_SortByTypes.NumField1, lTypeID)
                 _hstID_Type.Item(eType) = GetClass
             Else
                 GetClass = CType(_hstID_Type.Item(eType), ManageParameters.cls_Param)

@@ -166,9 +166,9 @@ Public Class clsBinLocation_ML
                     typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 Case DBConnector.TrueFalseErrorType.True
-                    Return True
-                Case DBConnector.TrueFalseErrorType.False
                     Return False
+                Case DBConnector.TrueFalseErrorType.False
+                    Return True
             End Select
         Catch ex As Exception
             ' After an exception the function returns False.
