@@ -323,4 +323,91 @@ Public Class WarehouseJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AReOrdersLinesAreFoundWithTheProductsAddedByHand()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Products 7 (in two warehouses) and 9 added by hand, product 8 proposed by the run.
+        For Each typLine As cls_StockReOrderLine In {New cls_StockReOrderLine With {.StockReOrderID = 4, .ProductID = 7, .WarehouseID = 1, .OrderQty = 12, .ManuallyAddedLine = DBConnector.YesNoType.Yes},
+                                                     New cls_StockReOrderLine With {.StockReOrderID = 4, .ProductID = 7, .WarehouseID = 2, .OrderQty = 6, .ManuallyAddedLine = DBConnector.YesNoType.Yes},
+                                                     New cls_StockReOrderLine With {.StockReOrderID = 4, .ProductID = 8, .WarehouseID = 1, .OrderQty = 24},
+                                                     New cls_StockReOrderLine With {.StockReOrderID = 4, .ProductID = 9, .WarehouseID = 1, .OrderQty = 5, .ManuallyAddedLine = DBConnector.YesNoType.Yes}}
+            Assert.True(clsStockReOrderLine.InsertStockReOrderLine(typLine, typConnection))
+        Next
+
+        Assert.Equal({7L, 9L}, clsStockReOrderLine.GetManuallyAddedProducts(4, typConnection).OrderBy(Function(l) l).ToArray())
+        Dim typLine8 As cls_StockReOrderLine = clsStockReOrderLine.GetStockReOrderLine(" WHERE [ProductID] = 8", typConnection)
+        Assert.Equal(24D, typLine8.OrderQty)
+        Assert.Equal(DBConnector.YesNoType.No, clsStockReOrderLine.GetStockReOrderLine(typLine8.ID, typConnection).ManuallyAddedLine)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ARegradesLinesAreListedInLineOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For nLine As Integer = 2 To 1 Step -1
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [StockRegradeLine] ([RegradeID], [LineNumber], [ProductID], [BinLocationID], [NewGradeID], [SOHQty], [SOHRegradeQty], [Notes]) VALUES (3, @Line, 7, 5, 9, 10, @Qty, @Notes)",
+                                                           New Hashtable From {{"@Line", nLine}, {"@Qty", nLine * 2}, {"@Notes", "Line " & nLine}}))
+        Next
+
+        Dim lstLines As List(Of cls_StockRegradeLine) = clsStockRegradeLine.GetStockRegradeLines(3, typConnection)
+
+        Assert.Equal({"Line 1", "Line 2"}, lstLines.OrderBy(Function(l) l.LineNumber).Select(Function(l) l.Notes).ToArray())
+        Assert.Equal(4.0, CDbl(lstLines.Single(Function(l) l.LineNumber = 2).SOHRegradeQty))
+        Assert.True(lstLines.All(Function(l) l.RegradeID = 3 AndAlso l.ID > 0))
+        Assert.Empty(clsStockRegradeLine.GetStockRegradeLines(4, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStorageChargesSummaryAndAConsolidatedChargesDocumentsAreReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "STORAGE_CHARGE", "WMS_StorageCharge", "StorageChargeNo", "STC")
+        Dim typCharge As New cls_WMS_StorageCharge With {.PrincipalID = 3, .WarehouseID = 2, .StartDate = New Date(2024, 3, 1), .EndDate = New Date(2024, 3, 31), .ChargeTotal = 93}
+        typCharge.StorageChargeSummary.Add(New cls_WMS_StorageChargeSummary With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .NumBins = 1, .ChargeQty = 31, .ChargeRate = 3, .ChargeTotal = 93})
+        Assert.True(clsStorageCharge.InsertWMS_StorageCharge(typCharge, False, typConnection))
+        ' A receipt (document type 1) on consolidated charge 5, moved to charge 6.
+        Assert.True(clsWMSConsolChargeDoc.InsertWMS_ConsolChargeDoc(New cls_WMS_ConsolChargeDoc With {.ConsolChargeID = 5, .DocumentID = 12, .DocumentType = 1}, typConnection))
+        Dim typDoc As cls_WMS_ConsolChargeDoc = clsWMSConsolChargeDoc.GetWMS_ConsolChargeDoc(" WHERE [ConsolChargeID] = 5", typConnection)
+        typDoc.ConsolChargeID = 6
+        Assert.True(clsWMSConsolChargeDoc.UpdateWMS_ConsolChargeDoc(typDoc, typConnection))
+
+        Dim rowSummary As DataRowView = Assert.Single(clsStorageChargeSummary.GetStorageChargeSummary(typCharge.ID, typConnection).Cast(Of DataRowView)())
+        Assert.Equal(93D, CDec(rowSummary("ChargeTotal")))
+        Assert.Equal(31D, CDec(rowSummary("ChargeQty")))
+        Dim typRead As cls_WMS_ConsolChargeDoc = clsWMSConsolChargeDoc.GetWMS_ConsolChargeDoc(typDoc.ID, typConnection)
+        Assert.Equal(6L, typRead.ConsolChargeID)
+        Assert.Equal(12L, typRead.DocumentID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABatchDetailScannedOntoAPendingMovementGetsALineAndReservesItsStock()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim lPendingID As Long = TestDatabase.AddParam(typConnection, "STOCK_MOVEMENT_STATUS", "PEN", 1)
+        TestDatabase.AddParam(typConnection, "STOCK_MOVEMENT_STATUS", "TRF", StockMovementStatus.Transferred)
+        Dim lMovementID, lBatchBinID As Long
+        With typConnection.dbcConnector
+            lBatchBinID = CLng(.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0))
+            Assert.True(.ExecSQL("INSERT INTO [StockMovement] ([StockMovementNo], [StockMovementDate], [FromWarehouseID], [ToWarehouseID], [StatusID]) VALUES ('SM0001', @Today, @WarehouseID, @WarehouseID, @StatusID)",
+                                 New Hashtable From {{"@Today", Today}, {"@WarehouseID", lIDs(0)}, {"@StatusID", lPendingID}}))
+            lMovementID = .Identity
+        End With
+        ' 4 of the nut scanned from bin A for bin B, then corrected to 6.
+        Dim typDetail As New cls_StockMovementBatchDetail With {.StockMovementID = lMovementID, .ProductID = lIDs(3), ._UOMID = lIDs(4), .FromProdWHBatchBinID = lBatchBinID,
+            ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2), .SOHQuantity = 4, .TransferQty = 4}
+
+        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID), typConnection.chlHandler.GetMessageHistory())
+        typDetail.SOHQuantity = 6
+        typDetail.TransferQty = 6
+        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID), typConnection.chlHandler.GetMessageHistory())
+
+        Dim typLine As cls_StockMovementLine = clsStockMovementLine.GetStockMovementLine(" WHERE [StockMovementID] = " & lMovementID, typConnection)
+        Assert.Equal(6.0, typLine.SOHQuantity)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockMovementLine] WHERE [StockMovementID] = " & lMovementID).Tables(0).Rows.Count)
+        Assert.Equal(6D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+        Assert.Equal(6D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQtyReserved] FROM [StockMovementBatchDetail] WHERE [ID] = " & typDetail.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
