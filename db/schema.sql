@@ -14527,6 +14527,21 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMER
     'Consignment invoice summary mail merge')
 GO
 -- ==== Transport's fleet, diaries, report designer, registers and tyres: tables, functions and stored statements ====
+-- A debtor's or sender/receiver's delivery charge accounts (ReferenceTypeEnum 1 debtor, 2 sender/receiver)
+CREATE TABLE [DeliveryChargeAccount] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [ReferenceTypeEnum] INT NOT NULL DEFAULT 0,
+    [ReferenceID] INT NOT NULL DEFAULT 0,
+    [ChargeAccountID] INT NOT NULL DEFAULT 0,
+    [CalculateAccountID] INT NOT NULL DEFAULT 0,
+    [Default] INT NOT NULL DEFAULT 0,
+    [Active] INT NOT NULL DEFAULT 1,
+    [DateCreated] DATETIME NULL,
+    [CreatedByID] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [UpdatedByID] INT NOT NULL DEFAULT 0
+)
+GO
 
 -- ==== Printing and print layouts: tables, functions and stored statements ====
 

@@ -644,9 +644,9 @@ Public Class clsTyre
                 Case DBConnector.TrueFalseErrorType.Error
                     chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, chlHandler.DatabaseObject.GetErrorException)
                     Return False
-                Case DBConnector.TrueFalseErrorType.False
-                    Return False
                 Case DBConnector.TrueFalseErrorType.True
+                    Return False
+                Case DBConnector.TrueFalseErrorType.False
                     If dtsList.Tables(0).Rows.Count > 1 Then
                         Return False
                     End If

@@ -11,7 +11,7 @@ Public Class FormulaTests
     End Function
 
     ''' <summary>Inserts a product with the given code, stocked in kilograms, and returns its ID.</summary>
-    Private Shared Function SeedProduct(typConnection As clsConnectionVars, sCode As String) As Long
+    Friend Shared Function SeedProduct(typConnection As clsConnectionVars, sCode As String) As Long
         Dim lKG As Long = Kilogram(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES (@Code, @Code, @KG)", New Hashtable From {{"@Code", sCode}, {"@KG", lKG}}))
         Dim lProductID As Long = typConnection.dbcConnector.Identity
@@ -23,7 +23,7 @@ Public Class FormulaTests
     ''' Saves formula PAINT for 100 of product lFinished: one mix of 60 resin (line 2) and 40 solvent (line 3), with
     ''' dWastage per cent wastage on the resin. Returns the saved formula.
     ''' </summary>
-    Private Shared Function SavePaintFormula(typConnection As clsConnectionVars, lFinished As Long, lResin As Long, lSolvent As Long, dWastage As Decimal) As cls_FML_Formula
+    Friend Shared Function SavePaintFormula(typConnection As clsConnectionVars, lFinished As Long, lResin As Long, lSolvent As Long, dWastage As Decimal) As cls_FML_Formula
         Dim lKG As Long = Kilogram(typConnection)
         Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
         typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .MixHeading = YesNoType.Yes, .MixName = "Mix"})

@@ -4,13 +4,13 @@ Imports DBConnector
 Public Class MfgJobTests
 
     ''' <summary>Inserts a product row with the given code and returns its ID.</summary>
-    Private Shared Function SeedProduct(typConnection As clsConnectionVars, sCode As String) As Long
+    Friend Shared Function SeedProduct(typConnection As clsConnectionVars, sCode As String) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
         Return typConnection.dbcConnector.Identity
     End Function
 
     ''' <summary>Adds an MFG_JOB_STATUS row with NumField1 holding the status; returns its ID.</summary>
-    Private Shared Function SeedStatus(typConnection As clsConnectionVars, sCode As String, iValue As Integer) As Long
+    Friend Shared Function SeedStatus(typConnection As clsConnectionVars, sCode As String, iValue As Integer) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('MFG_JOB_STATUS', @Code, @Code, @Value, 1)",
                                                        New Hashtable From {{"@Code", sCode}, {"@Value", iValue}}))
         Return typConnection.dbcConnector.Identity
@@ -55,7 +55,7 @@ Public Class MfgJobTests
     End Sub
 
     ''' <summary>A released job for 10 of the frame: process 0 is the frame itself, process 1 takes 4 tubes a frame. Stock rows for both in warehouse 3.</summary>
-    Private Shared Function NewReleasedJob(typConnection As clsConnectionVars, ByRef lFrame As Long, ByRef lTube As Long) As cls_MFG_Job
+    Friend Shared Function NewReleasedJob(typConnection As clsConnectionVars, ByRef lFrame As Long, ByRef lTube As Long) As cls_MFG_Job
         Dim lReleasedID As Long = SeedStatus(typConnection, "RELEASED", ICS_Enums.MFG_JOB_STATUS.Issued)
         lFrame = SeedProduct(typConnection, "FRAME")
         lTube = SeedProduct(typConnection, "TUBE")

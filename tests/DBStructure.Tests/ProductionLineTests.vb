@@ -4,13 +4,13 @@ Imports DBConnector
 Public Class ProductionLineTests
 
     ''' <summary>An MFG_PRODUCTION_LINE parameter (NumField1 and NumField2 its daily defaults); returns its ID.</summary>
-    Private Shared Function SeedProductionLine(typConnection As clsConnectionVars, sCode As String) As Long
+    Friend Shared Function SeedProductionLine(typConnection As clsConnectionVars, sCode As String) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2]) VALUES ('MFG_PRODUCTION_LINE', @Code, @Code, 2, 1)", New Hashtable From {{"@Code", sCode}}))
         Return typConnection.dbcConnector.Identity
     End Function
 
     ''' <summary>A year of the line from 4 January 2027 with one period of five working days (Monday to Friday), two units a day in one stage; saved through SaveCalendar.</summary>
-    Private Shared Function SaveWeekCalendar(typConnection As clsConnectionVars, lLineID As Long) As cls_MFG_ProductionLineYear
+    Friend Shared Function SaveWeekCalendar(typConnection As clsConnectionVars, lLineID As Long) As cls_MFG_ProductionLineYear
         Dim typYear As New cls_MFG_ProductionLineYear With {.Name = "2027", .StartDate = #1/4/2027#, .EndDate = #12/31/2027#, .NoOfPeriods = 1, .ProductionLineID = lLineID, .Active = 1, .RevisionNumber = 1}
         Dim typPeriod As New cls_MFG_ProductionLineCalendar With {.PeriodCode = "P01", .PeriodName = "January", .PeriodShortName = "Jan", .PeriodStartDate = #1/4/2027#, .PeriodEndDate = #1/8/2027#, .DefaultDailyQty = 2, .DefaultDailyStages = 1}
         typPeriod._Day = Enumerable.Range(0, 5).Select(Function(i) New cls_MFG_ProductionLineDay With {.DayDate = #1/4/2027#.AddDays(i), .DefaultDailyQty = 2, .DefaultDailyStages = 1}).ToArray
