@@ -287,4 +287,89 @@ Public Class FleetJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub FormsOfAReportAreListedExportedToAFileAndDeleted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Saving a form writes its layout through an OleDb connection, which the stand-in has not; the form rows are seeded.
+        For Each sName As String In {"Invoice", "Delivery docket"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [DWZ_Form] ([Name], [Description], [Code], [DWZReportID], [TypeID], [ReportItemID], [Active], [DesignFilterString]) VALUES (@Name, @Name, @Name, 5, 1, 9, 1, '')", New Hashtable From {{"@Name", sName}}))
+        Next
+        Dim clsForm As New clsDWZ_Form(typConnection)
+
+        Dim lstForms As List(Of cls_DWZ_Form) = clsForm.GetForms_Lite(" WHERE DWZReportID IN (5) ")
+        Assert.Equal({"Delivery docket", "Invoice"}, lstForms.Select(Function(f) f.Name).OrderBy(Function(n) n).ToArray)
+        Dim typInvoice As cls_DWZ_Form = clsForm.GetDWZ_Form(" WHERE [Name] = 'Invoice'", True)
+        Assert.Equal(5L, typInvoice.DWZReportID)
+        Assert.True(clsForm.IsExist_DWZ_Form("Invoice", 0, 1))
+        Assert.False(clsForm.IsExist_DWZ_Form("Invoice", typInvoice.ID, 1))
+        Dim lID As Long
+        Assert.True(clsForm.GetDetails(lID, "Invoice", "", "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal(typInvoice.ID, lID)
+
+        ' Exported beside its layout file and read back.
+        Dim sFile As String = clsForm.BuildXMLFileName(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".repx"))
+        Try
+            Assert.True(clsForm.SaveDWZFormToXMLFile(sFile, typInvoice))
+            Dim typImported As cls_DWZ_Form = Nothing
+            Assert.True(clsForm.LoadDWZFormFromXMLFile(sFile, typImported))
+            Assert.Equal("Invoice", typImported.Name)
+            Assert.Equal(9L, typImported.ReportItemID)
+        Finally
+            IO.File.Delete(sFile)
+        End Try
+
+        Assert.True(clsForm.DeleteForm(typInvoice.ID))
+        Assert.Equal({"Delivery docket"}, clsForm.GetForms_Lite(" WHERE DWZReportID IN (5) ").Select(Function(f) f.Name).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FormGivesTheQueryOfItsDataSource()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typForm As New cls_DWZ_Form With {.DataSourceName = "Sales", ._eDataSourceType = enumDWZInputDataSourceType.SQLView}
+
+        Assert.Equal("Sales", typForm.GenerateQueryName(typConnection))
+        Dim sSQL As String = typForm.GenerateSelect(typConnection, True, "", 10) & typForm.GenerateWhere(typConnection) & typForm.GenerateOrderBy(typConnection)
+        Assert.Contains("FROM [_ivSales]", sSQL)
+        ' The query runs on the database's sales view.
+        Assert.NotNull(typConnection.dbcConnector.GetDataSet(sSQL).Tables(0).Columns("NaturalDisplayOrder"))
+
+        ' A form over a report builder takes the builder's own query.
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Company", .Description = "Company details"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "_ivCompanyInfo", .ViewAlias = "C", .ViewOrder = 1, .JoinType = cls_DWZ_Builder_View.eJoinType.None})
+        typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "Name", .FieldAlias = "Company", .FieldOrder = 1})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Dim typOverBuilder As New cls_DWZ_Form With {._DWZBuilder = clsDWZ_Builder.GetDWZBuilder(typBuilder.ID, typConnection), ._eDataSourceType = enumDWZInputDataSourceType.DWZBuilder}
+        Assert.Equal("Company", typOverBuilder.GenerateQueryName(typConnection))
+        Dim sBuilderSQL As String = typOverBuilder.GenerateSelect(typConnection, False) & typOverBuilder.GenerateWhere(typConnection) & typOverBuilder.GenerateOrderBy(typConnection)
+        Assert.NotNull(typConnection.dbcConnector.GetDataSet(sBuilderSQL).Tables(0).Columns("Company"))
+        typForm.Dispose(typConnection, True)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FleetLinkTakesAnotherTrailerWhenUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim arrFleetIDs(2) As Long
+        For i As Integer = 0 To 2
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo], [WeightCapacity]) VALUES (@FleetNo, @FleetNo, 10000)", New Hashtable From {{"@FleetNo", "T00" & (i + 1)}}))
+            arrFleetIDs(i) = typConnection.dbcConnector.Identity
+        Next
+        Dim typLink As New cls_FleetLink With {.Code = "BD1", .Description = "B-double one"}
+        typLink.FleetLinkLines = {New cls_FleetLinkLine With {.FleetID = arrFleetIDs(0)}, New cls_FleetLinkLine With {.FleetID = arrFleetIDs(1)}}
+        Assert.True(clsFleetLink.InsertFleetLink(typLink, typConnection))
+
+        Dim typEdit As cls_FleetLink = clsFleetLink.GetFleetLink(typLink.ID, typConnection)
+        typEdit.FleetLinkLines = {typEdit.FleetLinkLines.Single(Function(l) l.FleetID = arrFleetIDs(0)), New cls_FleetLinkLine With {.FleetID = arrFleetIDs(2)}}
+        Assert.True(clsFleetLink.UpdateFleetLink(typEdit, typConnection))
+
+        Assert.Equal("T001, T003", clsFleetLink.GetFleetNumbers(typLink.ID, typConnection))
+        Assert.Equal(2, clsFleetLinkLine.GetLinesDataSet(typLink.ID, typConnection).Tables(0).Rows.Count)
+        Dim typRead As cls_FleetLink = clsFleetLink.GetFleetLink(typLink.ID, typConnection, True)
+        clsFleetLinkLine.GetLines(typRead, typConnection)
+        Assert.Equal({arrFleetIDs(0), arrFleetIDs(2)}, typRead.FleetLinkLines.Select(Function(l) l.FleetID).OrderBy(Function(l) l).ToArray)
+        Assert.Equal(arrFleetIDs(2), clsFleetLinkLine.GetFleetLinkLine(" WHERE [FleetLinkID] = " & typLink.ID & " AND [FleetID] = " & arrFleetIDs(2), typConnection).FleetID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
