@@ -5,7 +5,7 @@ Public Class SalesOrderTests
     ''' A connection with automatic geocoding off, sales order numbering, the Entered status, the sales order record lock type, a
     ''' user, and product 31 in warehouse 4 (500 on hand) with its carton of 12 (returns the carton's ProdAltUOM ID).
     ''' </summary>
-    Private Shared Function ConnectWithStock(ByRef lCartonID As Long, ByRef lEnteredID As Long) As clsConnectionVars
+    Friend Shared Function ConnectWithStock(ByRef lCartonID As Long, ByRef lEnteredID As Long) As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         With typConnection.dbcConnector
             Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
@@ -25,7 +25,7 @@ Public Class SalesOrderTests
     End Function
 
     ''' <summary>A new sales order of customer 12 from warehouse 4 with a line of product 31 for each number of cartons given.</summary>
-    Private Shared Function NewSalesOrder(ByVal lStatusID As Long, ByVal lCartonID As Long, ParamArray iCartons() As Integer) As cls_SalesOrder
+    Friend Shared Function NewSalesOrder(ByVal lStatusID As Long, ByVal lCartonID As Long, ParamArray iCartons() As Integer) As cls_SalesOrder
         Dim typOrder As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4, .OperationalStatusID = lStatusID,
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
         typOrder.SalesOrderLines = iCartons.Select(Function(iQty, i) New cls_SalesOrderLine With {.LineNumber = CStr(i + 1), .ProductID = 31, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = iQty,
