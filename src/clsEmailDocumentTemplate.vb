@@ -2011,7 +2011,7 @@ Public Class clsEmailDocumentTemplate
 
             If lDocumentID <= 0 Then Return Nothing
 
-            lParamID = Convert.ToInt64(clsParamVar.GetNumericValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.Code, eEmailAndExportType, ManageParameters.ReturnTypes.NumField4, False, False))
+            lParamID = Convert.ToInt64(clsParamVar.GetNumericValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.NumField1, eEmailAndExportType, ManageParameters.ReturnTypes.NumField4, False, False))
             sSQL = clsGridInfo.GetSQLStatement("WHERE ID = " & lParamID, typConnection).SQL_Statement
 
             If sSQL.Trim = "" Then

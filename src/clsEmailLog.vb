@@ -523,7 +523,7 @@ Public Class clsEmailLog
                     ' only when the EXPORT_MAILING_TYPE parameter flag is set for the header's
                     ' EmailAndExportType. CustomerOrder and PurchaseCredit lines, for example,
                     ' have no case above and reach this branch.
-                    If clsParamVar.GetFlag(_typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.ID,
+                    If clsParamVar.GetFlag(_typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.NumField1,
                                            typEmailLogLine._HeaderEmailAndExportType,
                                            ManageParameters.ReturnTypes.FlagField1,
                                            False) = True Then
@@ -741,7 +741,7 @@ Public Class clsEmailLog
                         ' This is the same EXPORT_MAILING_TYPE check as in CreateEmail, so a
                         ' line that got a generic e-mail there gets generic attachments here.
                         ' Otherwise the list stays empty.
-                        If clsParamVar.GetFlag(_typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.ID, typEmailLogLines._HeaderEmailAndExportType, ManageParameters.ReturnTypes.FlagField1, False) = True Then
+                        If clsParamVar.GetFlag(_typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.NumField1, typEmailLogLines._HeaderEmailAndExportType, ManageParameters.ReturnTypes.FlagField1, False) = True Then
                             Using objEmail As New clsEmail_Generic
                                 attachments = objEmail.GetMailAttachments(typEmailLogLines, _typConnection, sOutputFolder)
                             End Using

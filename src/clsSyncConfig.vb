@@ -2056,7 +2056,8 @@ Public Class clsSyncConfig
 
         Try
 
-            typSyncConfig = GetSyncConfig(typConnection, " WHERE [ID] = " & lSyncConfigID)
+            typSyncConfig = Populate_SyncConfig(typConnection.dbcConnector.GetDataSet(GetSQL_SyncConfig(typConnection, " WHERE [ID] = " & lSyncConfigID)), typConnection)
+            If typSyncConfig.ID > 0 Then typSyncConfig = GetSyncConfig(typConnection, typSyncConfig.GUID.ToString)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
