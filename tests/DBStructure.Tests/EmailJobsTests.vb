@@ -35,6 +35,37 @@ Public Class EmailJobsTests
         File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".RTF"), "{\rtf1\ansi Please find the document attached.}")
     End Sub
 
+    ''' <summary>The mailing type of a document with its mail-merge statement, and its template.</summary>
+    Private Shared Sub AddMailing(typConnection As clsConnectionVars, sFolder As String, eType As EnumEmailAndExportType, sMergeName As String, sSubject As String, sFilename As String)
+        AddTemplate(typConnection, sFolder, AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType, sMergeName), sSubject, sFilename)
+    End Sub
+
+    ''' <summary>A creditor or debtor with one default e-mail address; returns its ID.</summary>
+    Private Shared Function AddAccount(typConnection As clsConnectionVars, eType As ReferenceType, sAddress As String) As Long
+        Dim db = typConnection.dbcConnector
+        If eType = ReferenceType.CREDITOR Then
+            Assert.True(db.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('SUPP', 'Supplies Ltd')"))
+        Else
+            Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
+        End If
+        Dim lID As Long = db.Identity
+        Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lID, .ReferenceType = eType, .EmailAddress = sAddress, .IsDefault = 1}, typConnection)))
+        Return lID
+    End Function
+
+    ''' <summary>Runs the queue and checks that it left one pending line with this subject, file name and address, and no error.</summary>
+    Private Shared Sub AssertQueued(typConnection As clsConnectionVars, sFolder As String, sSubject As String, sFilename As String, sAddress As String, Optional sFileColumn As String = "TextField3")
+        Dim db = typConnection.dbcConnector
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+        Dim tblLines As DataTable = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0)
+        Assert.Equal(1, tblLines.Rows.Count)
+        Assert.Equal(sSubject, tblLines.Rows(0)("Subject").ToString)
+        Assert.Equal(sFilename, db.GetDataTable("SELECT [" & sFileColumn & "] FROM [EmailLogLines]").Rows(0)(0).ToString)
+        Assert.Equal({sAddress}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
     <Fact>
     Public Sub ACustomerOrdersDespatchDocketIsBuiltByTheGenericBuilderForTheCustomerOfTheOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -47,22 +78,66 @@ Public Class EmailJobsTests
         Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [NumField4], [FlagField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @Enum, @Receiver, @Statement, 1, 'MAILMERGE_CUSTOMER_ORDER')",
                                New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CustomerOrder)}, {"@Receiver", lDebtorTypeID}, {"@Statement", lStatementID}}))
         AddTemplate(typConnection, sFolder, db.Identity, "Order <<ORDERNO>> despatched", "Docket_<<ORDERNO>>")
-        Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
-        Dim lDebtorID As Long = db.Identity
-        Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "orders@acme.test", .IsDefault = 1}, typConnection)))
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
         Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [CustomerID], [Reference]) VALUES ('CO-7', @Debtor, 'PO 55')", New Hashtable From {{"@Debtor", lDebtorID}}))
-        Dim lOrderID As Long = db.Identity
 
-        Assert.True(New clsEmailLog.CustomerOrder(typConnection).EmailCustomerOrder(lOrderID, "PO 55"))
-        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+        Assert.True(New clsEmailLog.CustomerOrder(typConnection).EmailCustomerOrder(db.Identity, "PO 55"))
 
-        Dim tblLines As DataTable = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0)
-        Assert.Equal(1, tblLines.Rows.Count)
-        Assert.Equal("Order CO-7 despatched", tblLines.Rows(0)("Subject").ToString)
-        Assert.Equal("Docket_CO-7.pdf", db.GetDataTable("SELECT [TextField3] FROM [EmailLogLines]").Rows(0)(0).ToString)
-        Assert.Equal({"orders@acme.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-        Directory.Delete(sFolder, True)
+        AssertQueued(typConnection, sFolder, "Order CO-7 despatched", "Docket_CO-7.pdf", "orders@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseOrderIsMailedToItsSupplier()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.PurchaseOrder, EnumEmailLogDetailRunType.PurchaseOrder)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER", "Order <<ORDERNO>>", "PO_<<ORDERNO>>")
+        Dim lCreditorID As Long = AddAccount(typConnection, ReferenceType.CREDITOR, "sales@supplies.test")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo], [SupplierID]) VALUES ('PO-12', @Creditor)", New Hashtable From {{"@Creditor", lCreditorID}}))
+
+        Assert.True(New clsEmailLog.PurchaseOrder(typConnection).EmailPurchaseOrder(typConnection.dbcConnector.Identity, "PO-12"))
+
+        AssertQueued(typConnection, sFolder, "Order PO-12", "PO_PO-12.pdf", "sales@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub ACreditorInvoiceIsMailedToItsCreditor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.CreditorInvoice, EnumEmailLogDetailRunType.CreditorInvoice)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.CreditorInvoice, "MAILMERGE_CREDITOR_INVOICE", "Invoice <<INVOICENO>> from <<CREDITORCODE>>", "<<CREDITORCODE>>_<<INVOICENO>>")
+        Dim lCreditorID As Long = AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [CreditorID], [PurchaseOrderNo_FreeText]) VALUES ('CI-3', @Creditor, '')", New Hashtable From {{"@Creditor", lCreditorID}}))
+
+        Assert.True(New clsEmailLog.CreditorInvoices(typConnection).EmailCreditorInvoice(typConnection.dbcConnector.Identity, "CI-3"))
+
+        AssertQueued(typConnection, sFolder, "Invoice CI-3 from SUPP", "SUPP_CI-3.pdf", "accounts@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub ARemittanceAdviceIsMailedToThePaidCreditor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.Remittance, EnumEmailLogDetailRunType.RemittanceAdvice)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.Remittance, "MAILMERGE_REMITTANCE", "Remittance <<PAYMENTNO>>", "RA_<<PAYMENTNO>>")
+        Dim lCreditorID As Long = AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [CreditorID], [BatchReferenceNo]) VALUES ('PAY-8', @Creditor, '')", New Hashtable From {{"@Creditor", lCreditorID}}))
+
+        Assert.True(New clsEmailLog.Remittance(typConnection).EmailRemittance(New List(Of Long) From {typConnection.dbcConnector.Identity}))
+
+        AssertQueued(typConnection, sFolder, "Remittance PAY-8", "RA_PAY-8.pdf", "accounts@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrderIsMailedToItsPrincipalsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.StockOrder, EnumEmailLogDetailRunType.StockOrder)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.StockOrder, "MAILMERGE_STOCK_ORDER", "Your order <<CUSTOMERREFERENCE>> has arrived", "SO_Receipt")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "stores@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_Principal] ([CustomerID]) VALUES (@Debtor)", New Hashtable From {{"@Debtor", lDebtorID}}))
+        Assert.True(db.ExecSQL("INSERT INTO [StockOrder] ([OrderNo], [PrincipalID], [CustomerReference]) VALUES ('SO-4', @Principal, 'REF-77')", New Hashtable From {{"@Principal", db.Identity}}))
+
+        Assert.True(New clsEmailLog.StockOrder(typConnection).EmailStockOrder(db.Identity))
+
+        AssertQueued(typConnection, sFolder, "Your order REF-77 has arrived", "SO_Receipt", "stores@acme.test", "TextField1")
     End Sub
 
 End Class

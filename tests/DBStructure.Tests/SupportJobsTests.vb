@@ -20,4 +20,44 @@ Public Class SupportJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ASupportNotesFollowUpsAreKeptAsItsHistoryWhenTheyChange()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'OPEN', 'Open', 0, 1)"))
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee'), ('BOB', 'Bob Stone')"))
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = #2026-06-01#, .TxnTime = #2026-06-01 14:05:30#,
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open, .SupportLines = {},
+                                                   .FollowUpByID = clsUser.GetUserID("ANNA", typConnection), .FollowupDate = #2026-06-03#, .FollowUpDescription = "Check the cable"}
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, True, typConnection))
+        typNote = clsSupport_Notes.GetSupport_Notes(typNote.ID, typConnection)
+        typNote.FollowUpByID = clsUser.GetUserID("BOB", typConnection)
+        typNote.FollowupDate = #2026-06-05#
+
+        Assert.True(clsSupport_Notes.UpdateSupport_Notes(typNote, True, False, New List(Of KeyValuePair(Of String, String)), typConnection))
+        Dim tblHistory As DataTable = clsSupportFollowUpHistory.GetSupportFollowUpHistory(typNote.ID, typConnection).Tables(0)
+
+        Assert.Equal({"ANNA", "BOB"}, tblHistory.Rows.Cast(Of DataRow).Select(Function(r) r("AllocatedToName").ToString).ToArray)
+        Assert.Equal(#2026-06-05#, CDate(tblHistory.Rows(1)("FollowUpDate")))
+        Assert.Equal("OPEN", tblHistory.Rows(1)("StatusCode").ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADebtorsInvoiceFallsDueItsTermsAfterTheEndOfItsPeriod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector
+        ' The debtor's terms: 30 days, counted from the end of the document's period (calculation method 3).
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('DUE_DATE_CALC_METHODS', 'EOP_TERMS', 'End of period then terms', 3)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [FlagField1]) VALUES ('TRADING_TERMS', '30EOM', '30 days end of month', 30, @Method, 0)", New Hashtable From {{"@Method", dbc.Identity}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [TermsID]) VALUES ('ACME', 'Acme Pty Ltd', @Terms)", New Hashtable From {{"@Terms", dbc.Identity}}))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_GL_Calendar] ([GLPeriod], [PeriodStartDate], [PeriodEndDate]) VALUES ('202603', @Start, @End)", New Hashtable From {{"@Start", #2026-03-01#}, {"@End", #2026-03-31#}}))
+
+        Assert.Equal(#2026-04-30#, clsDocumentAgeing.GetDueDate(lDebtorID, #2026-03-10#, typConnection, 1))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
