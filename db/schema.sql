@@ -2010,7 +2010,10 @@ CREATE TABLE [Support_Notes] (
     [ExternalSysEmailLink] NVARCHAR(255) NULL,
     [StatusNote] NVARCHAR(255) NULL,
     [EmailedToTRL] INT NOT NULL DEFAULT 0,
-    [EmailedToJira] INT NOT NULL DEFAULT 0
+    [EmailedToJira] INT NOT NULL DEFAULT 0,
+    [ProgressionStatusID] INT NOT NULL DEFAULT 0,
+    [SupplierID] INT NOT NULL DEFAULT 0,
+    [ClassID] INT NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE [SupportLine] (

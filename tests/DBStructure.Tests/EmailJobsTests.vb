@@ -40,14 +40,17 @@ Public Class EmailJobsTests
         AddTemplate(typConnection, sFolder, AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType, sMergeName), sSubject, sFilename)
     End Sub
 
-    ''' <summary>A creditor or debtor with one default e-mail address; returns its ID.</summary>
+    ''' <summary>A creditor, prospect or debtor with one default e-mail address; returns its ID.</summary>
     Private Shared Function AddAccount(typConnection As clsConnectionVars, eType As ReferenceType, sAddress As String) As Long
         Dim db = typConnection.dbcConnector
-        If eType = ReferenceType.CREDITOR Then
-            Assert.True(db.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('SUPP', 'Supplies Ltd')"))
-        Else
-            Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
-        End If
+        Select Case eType
+            Case ReferenceType.CREDITOR
+                Assert.True(db.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('SUPP', 'Supplies Ltd')"))
+            Case ReferenceType.PROSPECT
+                Assert.True(db.ExecSQL("INSERT INTO [Prospect] ([ProspectNo], [ProspectName]) VALUES ('P-1', 'Newco Pty Ltd')"))
+            Case Else
+                Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
+        End Select
         Dim lID As Long = db.Identity
         Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lID, .ReferenceType = eType, .EmailAddress = sAddress, .IsDefault = 1}, typConnection)))
         Return lID
@@ -138,6 +141,62 @@ Public Class EmailJobsTests
         Assert.True(New clsEmailLog.StockOrder(typConnection).EmailStockOrder(db.Identity))
 
         AssertQueued(typConnection, sFolder, "Your order REF-77 has arrived", "SO_Receipt", "stores@acme.test", "TextField1")
+    End Sub
+
+    <Fact>
+    Public Sub ASubcontractorsPaymentIsMailedToItsCreditor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SubcontractorPayment, EnumEmailLogDetailRunType.SubcontractorPayment)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.SubcontractorPayment, "MAILMERGE_SUBCONTRACTOR_PAYMENT", "Payment <<PAYMENTNO>> for <<CREDITORCODE>>", "<<CREDITORCODE>>_<<PAYMENTNO>>")
+        Dim lCreditorID As Long = AddAccount(typConnection, ReferenceType.CREDITOR, "driver@supplies.test")
+        Assert.True(db.ExecSQL("INSERT INTO [TMS_Subcontractor] ([CreditorID]) VALUES (@Creditor)", New Hashtable From {{"@Creditor", lCreditorID}}))
+        Assert.True(db.ExecSQL("INSERT INTO [SubcontractorPaymentHeader] ([PaymentNo], [SubcontractorID]) VALUES ('SP-5', @Subcontractor)", New Hashtable From {{"@Subcontractor", db.Identity}}))
+
+        Assert.True(New clsEmailLog.SubcontractorPayments(typConnection).EmailSubcontractorPayment(db.Identity, "SP-5"))
+
+        AssertQueued(typConnection, sFolder, "Payment SP-5 for SUPP", "SUPP_SP-5.pdf", "driver@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub ASalesQuoteForAProspectIsMailedToTheProspect()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SalesOrder_Quote, EnumEmailLogDetailRunType.SalesOrder_Quote)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.SalesOrderQuote, "MAILMERGE_SALES_QUOTE", "Quote <<QUOTENO>> for <<CUSTOMERNAME>>", "Quote_<<QUOTENO>>")
+        Dim lProspectID As Long = AddAccount(typConnection, ReferenceType.PROSPECT, "buyer@newco.test")
+        Assert.True(db.ExecSQL("INSERT INTO [SalesOrder_Quote] ([OrderNo], [ProspectID]) VALUES ('Q-21', @Prospect)", New Hashtable From {{"@Prospect", lProspectID}}))
+
+        Assert.True(New clsEmailLog.SalesOrder_Quote(typConnection).EmailSalesOrder_Quote(db.Identity, "Q-21"))
+
+        AssertQueued(typConnection, sFolder, "Quote Q-21 for Newco Pty Ltd", "Quote_Q-21.pdf", "buyer@newco.test")
+    End Sub
+
+    <Fact>
+    Public Sub AnOverdueSupportNoteIsRemindedOnceToTheUserItIsAllocatedTo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
+        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
+        AddEnumParam(typConnection, "SUPPORT_STATUS", "OPEN", 0)
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test')"))
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open, .AllocatedToID = clsUser.GetUserID("ANNA", typConnection), .FollowupDate = Today.AddDays(-2)}
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Dim sIssues As String = ""
+
+        Assert.True(clsSupportEmail.FindSupportIssuesThatNeedReminders(sIssues, typConnection))
+        Assert.Equal("Support Note: " & typNote.TxnNo & " Desc: Printer offline", sIssues)
+        ' A note reminded once is not reminded again.
+        sIssues = ""
+        Assert.True(clsSupportEmail.FindSupportIssuesThatNeedReminders(sIssues, typConnection))
+        Assert.Equal("", sIssues)
+        ' The queue runs in a signed-in session.
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typNote.AllocatedToID)
+
+        AssertQueued(typConnection, sFolder, "Issue " & typNote.TxnNo & " is overdue", "Issue_" & typNote.TxnNo & ".pdf", "anna@example.test")
     End Sub
 
 End Class

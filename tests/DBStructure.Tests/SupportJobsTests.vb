@@ -60,4 +60,47 @@ Public Class SupportJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductsReportingGroupsAreReplacedWhenItIsSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFoodID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_REPORTING_GROUP", "FOOD", 0)
+        Dim lChilledID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_REPORTING_GROUP", "CHILLED", 0)
+        Dim typProduct As New cls_Product With {.Code = "MILK", .LongDescription = "Milk 2L",
+                                                .ReportingGroups = {New cls_ProdReportGroup With {.GroupID = lFoodID}, New cls_ProdReportGroup With {.GroupID = lChilledID}}}
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+        Dim fnGroups = Function() clsProdReportGroup.GetProductGroups(typProduct.ID, typConnection).ToTable.Rows.Cast(Of DataRow).Select(Function(r) r("GroupCode").ToString).ToArray
+        Assert.Equal({"FOOD", "CHILLED"}, fnGroups())
+
+        typProduct.ReportingGroups = {New cls_ProdReportGroup With {.GroupID = lChilledID}}
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection))
+
+        Assert.Equal({"CHILLED"}, fnGroups())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProspectsNameIsKeptPerLanguage()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim typProspect As New cls_Prospect With {.ProspectNo = "P001", .ProspectName = "Acme Pty Ltd", .Priority = 1, .LastUpdated = Now}
+        Assert.True(clsProspect.InsertProspect(typProspect, typConnection))
+        ' The system works in several languages.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)"))
+        clsParamVar.Reset(typConnection, "SYS_PREFERENCES")
+
+        ' Edited twice in a second language: its text is kept apart, once, and the base text stays.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typProspect = clsProspect.GetProspect(typProspect.ID, typConnection)
+        typProspect.ProspectName = "Acme GmbH"
+        Assert.True(clsProspect.UpdateProspect(typProspect, typConnection))
+        typProspect.ProspectName = "Acme AG"
+        Assert.True(clsProspect.UpdateProspect(typProspect, typConnection))
+
+        Assert.Equal("Acme AG", clsProspect.GetProspect(typProspect.ID, typConnection).ProspectName)
+        Assert.True(clsProspect_ML.IsExist_Prospect_ML(typProspect.ID, 2, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [Prospect_ML]").Rows.Count)
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("Acme Pty Ltd", clsProspect.GetProspect(typProspect.ID, typConnection).ProspectName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
