@@ -1,0 +1,202 @@
+''' <summary>
+''' The e-mail builders of the queue run that EmailQueueTests leaves: the generic builder (a
+''' customer order's despatch docket) and the other documents' own builders.
+''' </summary>
+Public Class EmailJobsTests
+
+    ''' <summary>Adds one row of a parameter list whose NumField1 holds the enum value, and returns its ID.</summary>
+    Private Shared Function AddEnumParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iEnum As Integer, Optional sTextField1 As String = "") As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1]) VALUES (@Param, @Code, @Code, @Enum, @Text)",
+                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Enum", iEnum}, {"@Text", sTextField1}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>The statuses and numbering of the queue, the run types of one document, and the EMAIL_TEMPLATE folder.</summary>
+    Private Shared Function PrepareQueue(typConnection As clsConnectionVars, eRunType As EnumEmailLogRunType, eDetailRunType As EnumEmailLogDetailRunType) As String
+        AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        For Each eStatus In {EnumEmailLogDetailStatus.Created, EnumEmailLogDetailStatus.Pending, EnumEmailLogDetailStatus.CreateEmailFailed}
+            AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", eStatus.ToString.ToUpper, eStatus)
+        Next
+        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", eRunType.ToString.ToUpper, eRunType)
+        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", eDetailRunType.ToString.ToUpper, eDetailRunType)
+        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "EmailJobsTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sFolder)
+        Dim lTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
+        Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lTypeID, .DirectoryPath = sFolder}, typConnection))
+        Return sFolder
+    End Function
+
+    ''' <summary>An active template for the mailing type, with its RTF body in the template folder.</summary>
+    Private Shared Sub AddTemplate(typConnection As clsConnectionVars, sFolder As String, lMailTypeID As Long, sSubject As String, sFilename As String)
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = sSubject, .TemplateForID = lMailTypeID, .Sender = "office@example.test",
+                                                               .Subject = sSubject, .Active = 1, .Filename = sFilename, .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".RTF"), "{\rtf1\ansi Please find the document attached.}")
+    End Sub
+
+    ''' <summary>The mailing type of a document with its mail-merge statement, and its template.</summary>
+    Private Shared Sub AddMailing(typConnection As clsConnectionVars, sFolder As String, eType As EnumEmailAndExportType, sMergeName As String, sSubject As String, sFilename As String)
+        AddTemplate(typConnection, sFolder, AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType, sMergeName), sSubject, sFilename)
+    End Sub
+
+    ''' <summary>A creditor, prospect or debtor with one default e-mail address; returns its ID.</summary>
+    Private Shared Function AddAccount(typConnection As clsConnectionVars, eType As ReferenceType, sAddress As String) As Long
+        Dim db = typConnection.dbcConnector
+        Select Case eType
+            Case ReferenceType.CREDITOR
+                Assert.True(db.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('SUPP', 'Supplies Ltd')"))
+            Case ReferenceType.PROSPECT
+                Assert.True(db.ExecSQL("INSERT INTO [Prospect] ([ProspectNo], [ProspectName]) VALUES ('P-1', 'Newco Pty Ltd')"))
+            Case Else
+                Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
+        End Select
+        Dim lID As Long = db.Identity
+        Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lID, .ReferenceType = eType, .EmailAddress = sAddress, .IsDefault = 1}, typConnection)))
+        Return lID
+    End Function
+
+    ''' <summary>Runs the queue and checks that it left one pending line with this subject, file name and address, and no error.</summary>
+    Private Shared Sub AssertQueued(typConnection As clsConnectionVars, sFolder As String, sSubject As String, sFilename As String, sAddress As String, Optional sFileColumn As String = "TextField3")
+        Dim db = typConnection.dbcConnector
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+        Dim tblLines As DataTable = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0)
+        Assert.Equal(1, tblLines.Rows.Count)
+        Assert.Equal(sSubject, tblLines.Rows(0)("Subject").ToString)
+        Assert.Equal(sFilename, db.GetDataTable("SELECT [" & sFileColumn & "] FROM [EmailLogLines]").Rows(0)(0).ToString)
+        Assert.Equal({sAddress}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ACustomerOrdersDespatchDocketIsBuiltByTheGenericBuilderForTheCustomerOfTheOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrder, EnumEmailLogDetailRunType.CustomerOrder)
+        Dim lDebtorTypeID As Long = AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "DEBTOR", ReferenceType.DEBTOR)
+        ' The mailing type's statement names the document's receiver (NumField4), and its flag sends it through the generic builder.
+        Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_RECEIVER', 'SELECT [CustomerID] AS [ReceiverID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order receiver')"))
+        Dim lStatementID As Long = db.Identity
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [NumField4], [FlagField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @Enum, @Receiver, @Statement, 1, 'MAILMERGE_CUSTOMER_ORDER')",
+                               New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CustomerOrder)}, {"@Receiver", lDebtorTypeID}, {"@Statement", lStatementID}}))
+        AddTemplate(typConnection, sFolder, db.Identity, "Order <<ORDERNO>> despatched", "Docket_<<ORDERNO>>")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [CustomerID], [Reference]) VALUES ('CO-7', @Debtor, 'PO 55')", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Assert.True(New clsEmailLog.CustomerOrder(typConnection).EmailCustomerOrder(db.Identity, "PO 55"))
+
+        AssertQueued(typConnection, sFolder, "Order CO-7 despatched", "Docket_CO-7.pdf", "orders@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseOrderIsMailedToItsSupplier()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.PurchaseOrder, EnumEmailLogDetailRunType.PurchaseOrder)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER", "Order <<ORDERNO>>", "PO_<<ORDERNO>>")
+        Dim lCreditorID As Long = AddAccount(typConnection, ReferenceType.CREDITOR, "sales@supplies.test")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo], [SupplierID]) VALUES ('PO-12', @Creditor)", New Hashtable From {{"@Creditor", lCreditorID}}))
+
+        Assert.True(New clsEmailLog.PurchaseOrder(typConnection).EmailPurchaseOrder(typConnection.dbcConnector.Identity, "PO-12"))
+
+        AssertQueued(typConnection, sFolder, "Order PO-12", "PO_PO-12.pdf", "sales@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub ACreditorInvoiceIsMailedToItsCreditor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.CreditorInvoice, EnumEmailLogDetailRunType.CreditorInvoice)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.CreditorInvoice, "MAILMERGE_CREDITOR_INVOICE", "Invoice <<INVOICENO>> from <<CREDITORCODE>>", "<<CREDITORCODE>>_<<INVOICENO>>")
+        Dim lCreditorID As Long = AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [CreditorID], [PurchaseOrderNo_FreeText]) VALUES ('CI-3', @Creditor, '')", New Hashtable From {{"@Creditor", lCreditorID}}))
+
+        Assert.True(New clsEmailLog.CreditorInvoices(typConnection).EmailCreditorInvoice(typConnection.dbcConnector.Identity, "CI-3"))
+
+        AssertQueued(typConnection, sFolder, "Invoice CI-3 from SUPP", "SUPP_CI-3.pdf", "accounts@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub ARemittanceAdviceIsMailedToThePaidCreditor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.Remittance, EnumEmailLogDetailRunType.RemittanceAdvice)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.Remittance, "MAILMERGE_REMITTANCE", "Remittance <<PAYMENTNO>>", "RA_<<PAYMENTNO>>")
+        Dim lCreditorID As Long = AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [CreditorID], [BatchReferenceNo]) VALUES ('PAY-8', @Creditor, '')", New Hashtable From {{"@Creditor", lCreditorID}}))
+
+        Assert.True(New clsEmailLog.Remittance(typConnection).EmailRemittance(New List(Of Long) From {typConnection.dbcConnector.Identity}))
+
+        AssertQueued(typConnection, sFolder, "Remittance PAY-8", "RA_PAY-8.pdf", "accounts@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrderIsMailedToItsPrincipalsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.StockOrder, EnumEmailLogDetailRunType.StockOrder)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.StockOrder, "MAILMERGE_STOCK_ORDER", "Your order <<CUSTOMERREFERENCE>> has arrived", "SO_Receipt")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "stores@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_Principal] ([CustomerID]) VALUES (@Debtor)", New Hashtable From {{"@Debtor", lDebtorID}}))
+        Assert.True(db.ExecSQL("INSERT INTO [StockOrder] ([OrderNo], [PrincipalID], [CustomerReference]) VALUES ('SO-4', @Principal, 'REF-77')", New Hashtable From {{"@Principal", db.Identity}}))
+
+        Assert.True(New clsEmailLog.StockOrder(typConnection).EmailStockOrder(db.Identity))
+
+        AssertQueued(typConnection, sFolder, "Your order REF-77 has arrived", "SO_Receipt", "stores@acme.test", "TextField1")
+    End Sub
+
+    <Fact>
+    Public Sub ASubcontractorsPaymentIsMailedToItsCreditor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SubcontractorPayment, EnumEmailLogDetailRunType.SubcontractorPayment)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.SubcontractorPayment, "MAILMERGE_SUBCONTRACTOR_PAYMENT", "Payment <<PAYMENTNO>> for <<CREDITORCODE>>", "<<CREDITORCODE>>_<<PAYMENTNO>>")
+        Dim lCreditorID As Long = AddAccount(typConnection, ReferenceType.CREDITOR, "driver@supplies.test")
+        Assert.True(db.ExecSQL("INSERT INTO [TMS_Subcontractor] ([CreditorID]) VALUES (@Creditor)", New Hashtable From {{"@Creditor", lCreditorID}}))
+        Assert.True(db.ExecSQL("INSERT INTO [SubcontractorPaymentHeader] ([PaymentNo], [SubcontractorID]) VALUES ('SP-5', @Subcontractor)", New Hashtable From {{"@Subcontractor", db.Identity}}))
+
+        Assert.True(New clsEmailLog.SubcontractorPayments(typConnection).EmailSubcontractorPayment(db.Identity, "SP-5"))
+
+        AssertQueued(typConnection, sFolder, "Payment SP-5 for SUPP", "SUPP_SP-5.pdf", "driver@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub ASalesQuoteForAProspectIsMailedToTheProspect()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SalesOrder_Quote, EnumEmailLogDetailRunType.SalesOrder_Quote)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.SalesOrderQuote, "MAILMERGE_SALES_QUOTE", "Quote <<QUOTENO>> for <<CUSTOMERNAME>>", "Quote_<<QUOTENO>>")
+        Dim lProspectID As Long = AddAccount(typConnection, ReferenceType.PROSPECT, "buyer@newco.test")
+        Assert.True(db.ExecSQL("INSERT INTO [SalesOrder_Quote] ([OrderNo], [ProspectID]) VALUES ('Q-21', @Prospect)", New Hashtable From {{"@Prospect", lProspectID}}))
+
+        Assert.True(New clsEmailLog.SalesOrder_Quote(typConnection).EmailSalesOrder_Quote(db.Identity, "Q-21"))
+
+        AssertQueued(typConnection, sFolder, "Quote Q-21 for Newco Pty Ltd", "Quote_Q-21.pdf", "buyer@newco.test")
+    End Sub
+
+    <Fact>
+    Public Sub AnOverdueSupportNoteIsRemindedOnceToTheUserItIsAllocatedTo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
+        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
+        AddEnumParam(typConnection, "SUPPORT_STATUS", "OPEN", 0)
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test')"))
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open, .AllocatedToID = clsUser.GetUserID("ANNA", typConnection), .FollowupDate = Today.AddDays(-2)}
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Dim sIssues As String = ""
+
+        Assert.True(clsSupportEmail.FindSupportIssuesThatNeedReminders(sIssues, typConnection))
+        Assert.Equal("Support Note: " & typNote.TxnNo & " Desc: Printer offline", sIssues)
+        ' A note reminded once is not reminded again.
+        sIssues = ""
+        Assert.True(clsSupportEmail.FindSupportIssuesThatNeedReminders(sIssues, typConnection))
+        Assert.Equal("", sIssues)
+        ' The queue runs in a signed-in session.
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typNote.AllocatedToID)
+
+        AssertQueued(typConnection, sFolder, "Issue " & typNote.TxnNo & " is overdue", "Issue_" & typNote.TxnNo & ".pdf", "anna@example.test")
+    End Sub
+
+End Class

@@ -1,0 +1,106 @@
+''' <summary>
+''' The services jobs beside the e-mail queue: sync configs, support notes and their histories, CRM
+''' and task schedules.
+''' </summary>
+Public Class SupportJobsTests
+
+    <Fact>
+    Public Sub ASyncConfigIsReadByItsIDWithItsClassMembers()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typConfig As New cls_SyncConfig With {.FullClassName = "DBStructure.cls_SyncConfigProcess", .GUID = Guid.NewGuid, .Active = True, .ChunkSizeGET = 10}
+        Assert.True(clsSyncConfig.InsertSyncConfig(typConfig, typConnection))
+        Assert.True(clsSyncConfig.InsertSyncConfig(New cls_SyncConfig With {.FullClassName = "DBStructure.cls_SyncConfigProcess", .GUID = Guid.NewGuid, .Active = True, .ChunkSizeGET = 20}, typConnection))
+
+        Dim typRead As cls_SyncConfig = clsSyncConfig.GetSyncConfig(typConfig.ID, typConnection)
+
+        Assert.Equal(typConfig.GUID, typRead.GUID)
+        Assert.Equal(10, typRead.ChunkSizeGET)
+        Assert.Equal("SyncConfigProcess", typRead.TableName)
+        Assert.Equal(0L, clsSyncConfig.GetSyncConfig(typConfig.ID + 100, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASupportNotesFollowUpsAreKeptAsItsHistoryWhenTheyChange()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'OPEN', 'Open', 0, 1)"))
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee'), ('BOB', 'Bob Stone')"))
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = #2026-06-01#, .TxnTime = #2026-06-01 14:05:30#,
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open, .SupportLines = {},
+                                                   .FollowUpByID = clsUser.GetUserID("ANNA", typConnection), .FollowupDate = #2026-06-03#, .FollowUpDescription = "Check the cable"}
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, True, typConnection))
+        typNote = clsSupport_Notes.GetSupport_Notes(typNote.ID, typConnection)
+        typNote.FollowUpByID = clsUser.GetUserID("BOB", typConnection)
+        typNote.FollowupDate = #2026-06-05#
+
+        Assert.True(clsSupport_Notes.UpdateSupport_Notes(typNote, True, False, New List(Of KeyValuePair(Of String, String)), typConnection))
+        Dim tblHistory As DataTable = clsSupportFollowUpHistory.GetSupportFollowUpHistory(typNote.ID, typConnection).Tables(0)
+
+        Assert.Equal({"ANNA", "BOB"}, tblHistory.Rows.Cast(Of DataRow).Select(Function(r) r("AllocatedToName").ToString).ToArray)
+        Assert.Equal(#2026-06-05#, CDate(tblHistory.Rows(1)("FollowUpDate")))
+        Assert.Equal("OPEN", tblHistory.Rows(1)("StatusCode").ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADebtorsInvoiceFallsDueItsTermsAfterTheEndOfItsPeriod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector
+        ' The debtor's terms: 30 days, counted from the end of the document's period (calculation method 3).
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('DUE_DATE_CALC_METHODS', 'EOP_TERMS', 'End of period then terms', 3)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [FlagField1]) VALUES ('TRADING_TERMS', '30EOM', '30 days end of month', 30, @Method, 0)", New Hashtable From {{"@Method", dbc.Identity}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [TermsID]) VALUES ('ACME', 'Acme Pty Ltd', @Terms)", New Hashtable From {{"@Terms", dbc.Identity}}))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_GL_Calendar] ([GLPeriod], [PeriodStartDate], [PeriodEndDate]) VALUES ('202603', @Start, @End)", New Hashtable From {{"@Start", #2026-03-01#}, {"@End", #2026-03-31#}}))
+
+        Assert.Equal(#2026-04-30#, clsDocumentAgeing.GetDueDate(lDebtorID, #2026-03-10#, typConnection, 1))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsReportingGroupsAreReplacedWhenItIsSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFoodID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_REPORTING_GROUP", "FOOD", 0)
+        Dim lChilledID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_REPORTING_GROUP", "CHILLED", 0)
+        Dim typProduct As New cls_Product With {.Code = "MILK", .LongDescription = "Milk 2L",
+                                                .ReportingGroups = {New cls_ProdReportGroup With {.GroupID = lFoodID}, New cls_ProdReportGroup With {.GroupID = lChilledID}}}
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+        Dim fnGroups = Function() clsProdReportGroup.GetProductGroups(typProduct.ID, typConnection).ToTable.Rows.Cast(Of DataRow).Select(Function(r) r("GroupCode").ToString).ToArray
+        Assert.Equal({"FOOD", "CHILLED"}, fnGroups())
+
+        typProduct.ReportingGroups = {New cls_ProdReportGroup With {.GroupID = lChilledID}}
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection))
+
+        Assert.Equal({"CHILLED"}, fnGroups())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProspectsNameIsKeptPerLanguage()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim typProspect As New cls_Prospect With {.ProspectNo = "P001", .ProspectName = "Acme Pty Ltd", .Priority = 1, .LastUpdated = Now}
+        Assert.True(clsProspect.InsertProspect(typProspect, typConnection))
+        ' The system works in several languages.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)"))
+        clsParamVar.Reset(typConnection, "SYS_PREFERENCES")
+
+        ' Edited twice in a second language: its text is kept apart, once, and the base text stays.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typProspect = clsProspect.GetProspect(typProspect.ID, typConnection)
+        typProspect.ProspectName = "Acme GmbH"
+        Assert.True(clsProspect.UpdateProspect(typProspect, typConnection))
+        typProspect.ProspectName = "Acme AG"
+        Assert.True(clsProspect.UpdateProspect(typProspect, typConnection))
+
+        Assert.Equal("Acme AG", clsProspect.GetProspect(typProspect.ID, typConnection).ProspectName)
+        Assert.True(clsProspect_ML.IsExist_Prospect_ML(typProspect.ID, 2, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [Prospect_ML]").Rows.Count)
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("Acme Pty Ltd", clsProspect.GetProspect(typProspect.ID, typConnection).ProspectName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
