@@ -155,6 +155,8 @@ Public Class PrintJobsTests
 
         Assert.True(bPrinted)
         Assert.Equal(1, PdfPageCount(sFolder & "PR0001.pdf"))
+        ' Marked printed, so a later print carries the reprint marker.
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [PrintedFlag] FROM [PurchaseRequest]").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
