@@ -298,7 +298,7 @@ Public Class clsPrintPurchaseCreditRequest
 
 			' An Entered credit moves to Requested when printed. Any other status only gets
 			' the printed flag. This runs for batch printing and for preview alike.
-			If _typPurchaseCredit.StatusID = clsPurchaseCreditStatusVar.GetValue(ePurchaseCreditStatus.Entered, typConnection) Then
+			If _typPurchaseCredit.StatusID = clsPurchaseCreditStatusVar.GetValue(ePurchaseCreditStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID) Then
 				clsPurchaseCredit.UpdatePrintedFlag(_typPurchaseCredit.ID, "RequestPrinted", typConnection, ePurchaseCreditStatus.Requested)
 			Else
 				clsPurchaseCredit.UpdatePrintedFlag(_typPurchaseCredit.ID, "RequestPrinted", typConnection)

@@ -297,4 +297,48 @@ Public Class OrderJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BulkSlipDeliveryRunsAreReplacedAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
+        Dim lRunIDs As New Dictionary(Of String, Long)
+        For Each sRun As String In {"NORTH", "EAST", "WEST"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [DeliveryRun] ([Code], [Description], [Active]) VALUES (@Code, @Code, 1)", New Hashtable From {{"@Code", sRun}}))
+            lRunIDs(sRun) = typConnection.dbcConnector.Identity
+        Next
+        Dim typSlip As New cls_SalesOrderBulkSlip With {.DateCreated = New Date(2026, 8, 3), .WarehouseID = 4, .DateWanted = New Date(2026, 8, 4)}
+        typSlip.DeliveryRuns.Add(New cls_SalesOrderBulkSlipDelivRun With {.DeliveryRunID = lRunIDs("NORTH")})
+        typSlip.DeliveryRuns.Add(New cls_SalesOrderBulkSlipDelivRun With {.DeliveryRunID = lRunIDs("EAST")})
+        Assert.True(clsSalesOrderBulkSlip.InsertSalesOrderBulkSlip(typSlip, typConnection))
+
+        typSlip.DeliveryRuns = New List(Of cls_SalesOrderBulkSlipDelivRun) From {New cls_SalesOrderBulkSlipDelivRun With {.DeliveryRunID = lRunIDs("WEST")}}
+        clsSalesOrderBulkSlipDelivRun.SaveDeliveryRuns(typSlip, typConnection)
+
+        Dim typRun As cls_SalesOrderBulkSlipDelivRun = clsSalesOrderBulkSlipDelivRun.GetSalesBulkSlipDeliveryRuns(typSlip.ID, typConnection).Single()
+        Assert.Equal(lRunIDs("WEST"), typRun.DeliveryRunID)
+        Assert.Equal(typSlip.ID, clsSalesOrderBulkSlipDelivRun.GetSalesOrderBulkSlipDelivRun(typRun.ID, typConnection).SalesOrderBulkSlipID)
+        Assert.Equal("WEST", clsSalesOrderBulkSlip.GetSalesOrderBulkSlip(typSlip.ID, typConnection)._DeliveryRunCodes)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub QuoteSavedAgainLeavesOutTheLinesMarkedDeleted()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
+        Dim typQuote As cls_SalesOrder = SalesQuoteTests.NewOrder(SalesQuoteTests.AddStockedProduct(typConnection))
+        Dim typFirst As cls_SalesOrderLine = typQuote.SalesOrderLines(0)
+        typQuote.SalesOrderLines = {typFirst, New cls_SalesOrderLine With {.LineNumber = "2", .ProductID = 31, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 1, .ProductUOMID = typFirst.ProductUOMID, .UnitPrice = 2.5, .LineExtension = 2.5}}
+        Assert.NotEqual("", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
+        Dim typRead As cls_SalesOrder = clsSalesOrder_Quote.GetSalesOrderDetail(typQuote.ID, typConnection)
+        Assert.Equal(2, typRead.SalesOrderLines.Length)
+
+        typRead.SalesOrderLines.Single(Function(l) l.LineNumber = "1")._IsDeleted = True
+        Assert.True(clsSalesOrder_Quote.UpdateSalesOrder(typRead, False, typConnection))
+
+        Dim typLine As cls_SalesOrderLine = clsSalesOrderLine_Quote.GetSalesOrderLines(typQuote.ID, typConnection).Single()
+        Assert.Equal("2", typLine.LineNumber)
+        Assert.Equal(1, typLine.QtyOrdered, 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

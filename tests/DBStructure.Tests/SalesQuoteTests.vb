@@ -11,14 +11,14 @@ Public Class SalesQuoteTests
     End Function
 
     ''' <summary>Product 31 in stock in warehouse 4 (principal -1) and its carton of 12; returns the carton's ProdAltUOM ID.</summary>
-    Private Shared Function AddStockedProduct(ByVal typConnection As clsConnectionVars) As Long
+    Friend Shared Function AddStockedProduct(ByVal typConnection As clsConnectionVars) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, 31, 4, 500)"))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [Description], [ConversionQty]) VALUES (31, 'Carton', 12)"))
         Return typConnection.dbcConnector.Identity
     End Function
 
     ''' <summary>A quote or template of customer 12 from warehouse 4: one line of 5 cartons of product 31 at 2.50 and a freight charge of 9.</summary>
-    Private Shared Function NewOrder(ByVal lCartonID As Long) As cls_SalesOrder
+    Friend Shared Function NewOrder(ByVal lCartonID As Long) As cls_SalesOrder
         Dim typOrder As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = 12, .CustomerReference = "RFQ-12", .WarehouseID = 4,
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
         typOrder.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = 31, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 12.5}}
