@@ -205,7 +205,7 @@ Public Class OrderJobsTests
     <Fact>
     Public Sub OrderStatusAndTypeLookupsFindTheirParameterByNumberIDOrCode()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim tLookups() As Type = {GetType(clsPurchaseCreditStatusVar), GetType(clsPurchaseCreditFinStatusVar), GetType(clsPurchaseCreditTypeVar), GetType(clsPurchaseOrderTypeVar), GetType(clsSalesPriceFieldVar), GetType(clsSalesOrderTypeVar)}
+        Dim tLookups() As Type = {GetType(clsPurchaseCreditStatusVar), GetType(clsPurchaseCreditFinStatusVar), GetType(clsPurchaseCreditTypeVar), GetType(clsPurchaseOrderTypeVar), GetType(clsSalesPriceFieldVar), GetType(clsSalesOrderTypeVar), GetType(clsCustomerOrderPhysicalStatusVariables)}
         ClearLookupCaches(tLookups)
         Try
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('SALES_PRICE_FIELD', 'ORDDATE', 'Order date', 'OrderDate', 1)"))
@@ -241,6 +241,12 @@ Public Class OrderJobsTests
             Assert.Equal(ePurchaseOrderType.Indent, clsPurchaseOrderTypeVar.GetEnumValue(lIndentID, typConnection))
             Assert.Equal(CStr(clsPurchaseOrderTypeVar.GetID("SUNDRY", typConnection)), clsPurchaseOrderTypeVar.GetValue(ePurchaseOrderType.SundryOrder, typConnection))
             Assert.Equal("Stock transfer", clsPurchaseCreditTypeVar.GetValue(ePurchaseOrderType.StockTransfer, typConnection))
+
+            CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+            Dim lPickedID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Picked)
+            Assert.Equal(lPickedID, clsCustomerOrderPhysicalStatusVariables.GetStatusID(eCustOrdPhysicalStatus.Picked, typConnection))
+            Assert.Equal(eCustOrdPhysicalStatus.Picked, clsCustomerOrderPhysicalStatusVariables.GetEnumValue(lPickedID, typConnection))
+            Assert.Equal("Picked", clsCustomerOrderPhysicalStatusVariables.GetStatus(lPickedID, ManageParameters.ReturnTypes.Description, typConnection))
             Assert.Equal(ePurchaseOrderType.Indent, clsPurchaseCreditTypeVar.GetEnumValue(lIndentID, typConnection))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
@@ -338,6 +344,35 @@ Public Class OrderJobsTests
         Dim typLine As cls_SalesOrderLine = clsSalesOrderLine_Quote.GetSalesOrderLines(typQuote.ID, typConnection).Single()
         Assert.Equal("2", typLine.LineNumber)
         Assert.Equal(1, typLine.QtyOrdered, 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BinsToCreditAreTheOnesTheOrderShippedFromLeavingOutPackagesNotDespatchedOrExcluded()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim Insert = Function(sSQL As String, colValues As Hashtable) As Long
+                         Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colValues))
+                         Return typConnection.dbcConnector.Identity
+                     End Function
+        Dim lBinID As Long = Insert("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (4, 'A-01', 'Aisle A')", Nothing)
+        Dim lBatchBinID As Long = Insert("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID]) VALUES (-1, 31, 4, 'B1', @BinID)", New Hashtable From {{"@BinID", lBinID}})
+        Dim lLineID As Long = Insert("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID]) VALUES (9, 31, 4)", Nothing)
+        ' Shipped loose, on a despatched pallet, on a pallet not yet despatched, and on a despatched pallet the caller leaves out.
+        Dim lPackageIDs As New List(Of Long)
+        For Each iDespatched As Integer In {1, 0, 1}
+            lPackageIDs.Add(Insert("INSERT INTO [WMS_Package] ([PalletNo], [IsDespatched]) VALUES ('P', @Despatched)", New Hashtable From {{"@Despatched", iDespatched}}))
+        Next
+        For Each kv In {New KeyValuePair(Of Long, Decimal)(0, 24), New KeyValuePair(Of Long, Decimal)(lPackageIDs(0), 12), New KeyValuePair(Of Long, Decimal)(lPackageIDs(1), 6), New KeyValuePair(Of Long, Decimal)(lPackageIDs(2), 5)}
+            Insert("INSERT INTO [SalesOrderBatchDetail] ([SalesOrderID], [SalesOrderLineID], [ProductID], [SerialBatch], [ProdWHBatchBinID], [SOHQtyShipped], [PackageID]) VALUES (9, @LineID, 31, 'B1', @BatchBinID, @Qty, @PackageID)",
+                   New Hashtable From {{"@LineID", lLineID}, {"@BatchBinID", lBatchBinID}, {"@Qty", kv.Value}, {"@PackageID", kv.Key}})
+        Next
+
+        Dim sCreditBins As String = clsSalesOrderPickBin.GetSalesOrderCreditBins(9, New List(Of Long) From {lPackageIDs(2)}, 31, 4, typConnection)
+
+        Dim dtvBins As DataView = typConnection.dbcConnector.GetDataView(sCreditBins)
+        Assert.Equal({24D, 12D}, dtvBins.Cast(Of DataRowView).Select(Function(r) CDec(r("SOHQty"))).ToArray())
+        Assert.Equal("A-01", dtvBins(0)("BinLocationCode").ToString())
+        Assert.Equal(lBatchBinID, CLng(dtvBins(1)("ID")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
