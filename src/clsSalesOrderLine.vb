@@ -1628,9 +1628,9 @@ Public Class clsSalesOrderLine
                 With SOLine
                     If SOLineID > 0 And Not .ID = SOLineID Then Continue For
 
-                    ' Lines whose ManualCost is NO only get their provisional flag cleared. The
-                    ' costing below runs for every other line.
-                    If .ManualCost = YesNoType.No Then
+                    ' A line with a manual cost keeps it and only gets its provisional flag
+                    ' cleared. The costing below runs for every other line.
+                    If .ManualCost = YesNoType.Yes Then
                         sSQL = "UPDATE SalesOrderLine SET ProductCostProvisionalFlag = 0 "
                         sSQL = sSQL & " WHERE ID = " & SOLine.ID
                         bSucces = typConnection.dbcConnector.ExecSQL(sSQL)

@@ -1,6 +1,12 @@
 ''' <summary>Orders and purchasing jobs of round 4: purchase order and purchase credit details (extra charges, batches), cost updates, sales order lines and pick bins, customer order shipments, the order status lookups and the POS screen items, on the stand-in database.</summary>
 Public Class OrderJobsTests
 
+    ''' <summary>Runs an INSERT with its parameters and returns the new row's ID.</summary>
+    Private Shared Function Insert(ByVal typConnection As clsConnectionVars, ByVal sSQL As String, ByVal colValues As Hashtable) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colValues))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
     ''' <summary>A Param row of the given kind; returns its ID.</summary>
     Private Shared Function AddCode(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal sDescription As String) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES (@Param, @Code, @Description)", New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Description", sDescription}}))
@@ -51,8 +57,7 @@ Public Class OrderJobsTests
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrderCostUpdate] ([UpdateNo], [StatusID]) VALUES ('CU', @StatusID)", New Hashtable From {{"@StatusID", lStatusID}}))
             lUpdateIDs.Add(typConnection.dbcConnector.Identity)
         Next
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo]) VALUES ('INV-77')"))
-        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
+        Dim lInvoiceID As Long = Insert(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo]) VALUES ('INV-77')", Nothing)
         Dim typUpdate As New cls_PurchaseOrderCostUpdate With {.ID = lUpdateIDs(0)}
         typUpdate.ExtraCharges.Add(New cls_PurchaseOrderCostUpdateExtraCharges With {.CreditorInvoiceID = lInvoiceID, .ExtraChargeID = 5, .ChargeAmount = 40})
         typUpdate.ExtraCharges.Add(New cls_PurchaseOrderCostUpdateExtraCharges With {.CreditorInvoiceID = lInvoiceID, .ExtraChargeID = 6, .ChargeAmount = 12})
@@ -90,8 +95,7 @@ Public Class OrderJobsTests
         colStock.Add("@BinID", typConnection.dbcConnector.Identity)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 1, 100)", colStock))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatch] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [SOHQty]) VALUES (-1, @ProductID, 1, 'B1', 100)", colStock))
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 1, 'B1', @BinID, 100)", colStock))
-        Dim lBatchBinID As Long = typConnection.dbcConnector.Identity
+        Dim lBatchBinID As Long = Insert(typConnection, "INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 1, 'B1', @BinID, 100)", colStock)
         Dim lEnteredID As Long = clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Entered, typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [PrincipalID], [StatusID]) VALUES ('PC0001', 7, 1, -1, @StatusID)", New Hashtable From {{"@StatusID", lEnteredID}}))
         Dim typCredit As New cls_PurchaseCredit With {.ID = typConnection.dbcConnector.Identity, .WarehouseID = 1, .PrincipalID = -1, .StatusID = lEnteredID, ._OrigStatusID = lEnteredID}
@@ -123,8 +127,7 @@ Public Class OrderJobsTests
         CustomerOrderTests.AddStockRow(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'SHOW_CARRIER_TAB', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
         ' A pallet, of no commodity (NumField8).
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField8]) VALUES ('PACKAGE_TYPE', 'PLT', 'Pallet', 0)"))
-        Dim lPalletID As Long = typConnection.dbcConnector.Identity
+        Dim lPalletID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField8]) VALUES ('PACKAGE_TYPE', 'PLT', 'Pallet', 0)", Nothing)
         Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
         typOrder.CustomerOrderShipmentDetails.Add(New cls_CustomerOrderShipmentDetail With {.Qty = 2, .PackageTypeID = lPalletID, .PackageWeight = 120.5D, .TotalWeight = 241D, .Volume = 3.6D})
         typOrder.CustomerOrderShipmentDetails.Add(New cls_CustomerOrderShipmentDetail With {.Qty = 1, .PackageTypeID = lPalletID, .PackageWeight = 30D, .TotalWeight = 30D, .Volume = 0.4D})
@@ -153,8 +156,7 @@ Public Class OrderJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs As New Dictionary(Of String, Long)
         For Each sCode As String In {"KIT", "BOLT", "NUT"}
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [IsKitProduct], [Active]) VALUES (@Code, @Code, @Kit, 1)", New Hashtable From {{"@Code", sCode}, {"@Kit", If(sCode = "KIT", 1, 0)}}))
-            lIDs(sCode) = typConnection.dbcConnector.Identity
+            lIDs(sCode) = Insert(typConnection, "INSERT INTO [Product] ([Code], [ShortDescription], [IsKitProduct], [Active]) VALUES (@Code, @Code, @Kit, 1)", New Hashtable From {{"@Code", sCode}, {"@Kit", If(sCode = "KIT", 1, 0)}})
         Next
         ' A kit of 3 bolts and a nut, picked as its parts.
         For Each kv In {New KeyValuePair(Of String, Decimal)("BOLT", 3), New KeyValuePair(Of String, Decimal)("NUT", 1)}
@@ -163,8 +165,7 @@ Public Class OrderJobsTests
         ' Bins A and B are open; bin C's access rating blocks picking from it.
         Dim lBlockedID As Long = TestDatabase.AddParam(typConnection, "ACCESS_RATING", "BLOCKED", 0, 1)
         For Each sBin As String In {"A", "B", "C"}
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description], [AccessRatingID], [Active]) VALUES (1, @Code, @Code, @Access, 1)", New Hashtable From {{"@Code", sBin}, {"@Access", If(sBin = "C", lBlockedID, 0)}}))
-            lIDs(sBin) = typConnection.dbcConnector.Identity
+            lIDs(sBin) = Insert(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description], [AccessRatingID], [Active]) VALUES (1, @Code, @Code, @Access, 1)", New Hashtable From {{"@Code", sBin}, {"@Access", If(sBin = "C", lBlockedID, 0)}})
         Next
         For Each sStock As String In {"BOLT A 4", "BOLT B 10", "NUT A 5", "NUT C 7"}
             Dim sPart() As String = sStock.Split(" "c)
@@ -208,8 +209,7 @@ Public Class OrderJobsTests
         Dim tLookups() As Type = {GetType(clsPurchaseCreditStatusVar), GetType(clsPurchaseCreditFinStatusVar), GetType(clsPurchaseCreditTypeVar), GetType(clsPurchaseOrderTypeVar), GetType(clsSalesPriceFieldVar), GetType(clsSalesOrderTypeVar), GetType(clsCustomerOrderPhysicalStatusVariables)}
         ClearLookupCaches(tLookups)
         Try
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('SALES_PRICE_FIELD', 'ORDDATE', 'Order date', 'OrderDate', 1)"))
-            Dim lPriceFieldID As Long = typConnection.dbcConnector.Identity
+            Dim lPriceFieldID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('SALES_PRICE_FIELD', 'ORDDATE', 'Order date', 'OrderDate', 1)", Nothing)
             ' Sales order types: the default, the counter sales default, a made-to-order type that matches products, a unique-chassis type.
             Dim lTypeIDs As New Dictionary(Of String, Long)
             For Each sType As String In {"STD 1 0 0 0 0", "CS 0 0 0 1 0", "MTO 0 1 1 0 0", "CHASSIS 0 0 0 0 1"}
@@ -309,8 +309,7 @@ Public Class OrderJobsTests
         TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
         Dim lRunIDs As New Dictionary(Of String, Long)
         For Each sRun As String In {"NORTH", "EAST", "WEST"}
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [DeliveryRun] ([Code], [Description], [Active]) VALUES (@Code, @Code, 1)", New Hashtable From {{"@Code", sRun}}))
-            lRunIDs(sRun) = typConnection.dbcConnector.Identity
+            lRunIDs(sRun) = Insert(typConnection, "INSERT INTO [DeliveryRun] ([Code], [Description], [Active]) VALUES (@Code, @Code, 1)", New Hashtable From {{"@Code", sRun}})
         Next
         Dim typSlip As New cls_SalesOrderBulkSlip With {.DateCreated = New Date(2026, 8, 3), .WarehouseID = 4, .DateWanted = New Date(2026, 8, 4)}
         typSlip.DeliveryRuns.Add(New cls_SalesOrderBulkSlipDelivRun With {.DeliveryRunID = lRunIDs("NORTH")})
@@ -350,20 +349,16 @@ Public Class OrderJobsTests
     <Fact>
     Public Sub BinsToCreditAreTheOnesTheOrderShippedFromLeavingOutPackagesNotDespatchedOrExcluded()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim Insert = Function(sSQL As String, colValues As Hashtable) As Long
-                         Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colValues))
-                         Return typConnection.dbcConnector.Identity
-                     End Function
-        Dim lBinID As Long = Insert("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (4, 'A-01', 'Aisle A')", Nothing)
-        Dim lBatchBinID As Long = Insert("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID]) VALUES (-1, 31, 4, 'B1', @BinID)", New Hashtable From {{"@BinID", lBinID}})
-        Dim lLineID As Long = Insert("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID]) VALUES (9, 31, 4)", Nothing)
+        Dim lBinID As Long = Insert(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (4, 'A-01', 'Aisle A')", Nothing)
+        Dim lBatchBinID As Long = Insert(typConnection, "INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID]) VALUES (-1, 31, 4, 'B1', @BinID)", New Hashtable From {{"@BinID", lBinID}})
+        Dim lLineID As Long = Insert(typConnection, "INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID]) VALUES (9, 31, 4)", Nothing)
         ' Shipped loose, on a despatched pallet, on a pallet not yet despatched, and on a despatched pallet the caller leaves out.
         Dim lPackageIDs As New List(Of Long)
         For Each iDespatched As Integer In {1, 0, 1}
-            lPackageIDs.Add(Insert("INSERT INTO [WMS_Package] ([PalletNo], [IsDespatched]) VALUES ('P', @Despatched)", New Hashtable From {{"@Despatched", iDespatched}}))
+            lPackageIDs.Add(Insert(typConnection, "INSERT INTO [WMS_Package] ([PalletNo], [IsDespatched]) VALUES ('P', @Despatched)", New Hashtable From {{"@Despatched", iDespatched}}))
         Next
         For Each kv In {New KeyValuePair(Of Long, Decimal)(0, 24), New KeyValuePair(Of Long, Decimal)(lPackageIDs(0), 12), New KeyValuePair(Of Long, Decimal)(lPackageIDs(1), 6), New KeyValuePair(Of Long, Decimal)(lPackageIDs(2), 5)}
-            Insert("INSERT INTO [SalesOrderBatchDetail] ([SalesOrderID], [SalesOrderLineID], [ProductID], [SerialBatch], [ProdWHBatchBinID], [SOHQtyShipped], [PackageID]) VALUES (9, @LineID, 31, 'B1', @BatchBinID, @Qty, @PackageID)",
+            Insert(typConnection, "INSERT INTO [SalesOrderBatchDetail] ([SalesOrderID], [SalesOrderLineID], [ProductID], [SerialBatch], [ProdWHBatchBinID], [SOHQtyShipped], [PackageID]) VALUES (9, @LineID, 31, 'B1', @BatchBinID, @Qty, @PackageID)",
                    New Hashtable From {{"@LineID", lLineID}, {"@BatchBinID", lBatchBinID}, {"@Qty", kv.Value}, {"@PackageID", kv.Key}})
         Next
 
@@ -373,6 +368,40 @@ Public Class OrderJobsTests
         Assert.Equal({24D, 12D}, dtvBins.Cast(Of DataRowView).Select(Function(r) CDec(r("SOHQty"))).ToArray())
         Assert.Equal("A-01", dtvBins(0)("BinLocationCode").ToString())
         Assert.Equal(lBatchBinID, CLng(dtvBins(1)("ID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FifoCostsALineFromTheReceiptItsStockCameFromAndKeepsAManualCost()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFifoID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_COST_METHOD", "FIFO", 0)
+        Insert(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'SALES_ORDER_COST_METHOD', @FifoID)", New Hashtable From {{"@FifoID", lFifoID}})
+        ' Stock of product 31 received on a purchase order line at a landed cost of 3.20.
+        Dim lReceiptTypeID As Long = TestDatabase.AddParam(typConnection, "RECEIPT_REFERENCE_TYPE", "PO", 1)
+        Dim lPurchaseOrderID As Long = Insert(typConnection, "INSERT INTO [PurchaseOrder] ([OrderNo], [CostsNotUpdated]) VALUES ('PO0001', 0)", Nothing)
+        Dim lPurchaseLineID As Long = Insert(typConnection, "INSERT INTO [PurchaseOrderLine] ([PurchaseOrderID], [ProductID], [QtyReceived], [LocalLandedUnitCost]) VALUES (@OrderID, 31, 10, 3.2)", New Hashtable From {{"@OrderID", lPurchaseOrderID}})
+        Dim lReceiptID As Long = Insert(typConnection, "INSERT INTO [WMS_ProdWHBatchBinReceipt] ([ReferenceTypeID], [ReferenceID], [ReferenceDetailLineID], [SOHQty]) VALUES (@TypeID, @OrderID, @LineID, 120)",
+                                        New Hashtable From {{"@TypeID", lReceiptTypeID}, {"@OrderID", lPurchaseOrderID}, {"@LineID", lPurchaseLineID}})
+        ' A sales order of two lines despatched from that stock: the first costed as usual, the second at a cost the user typed in.
+        Dim typOrder As New cls_SalesOrder With {.ID = 9, .OrderDate = New Date(2026, 7, 1), .DespatchDate = New Date(2026, 7, 2)}
+        Dim lstLines As New List(Of cls_SalesOrderLine)
+        For Each eManualCost As DBConnector.YesNoType In {DBConnector.YesNoType.No, DBConnector.YesNoType.Yes}
+            Dim typLine As New cls_SalesOrderLine With {.SalesOrderID = 9, .ProductID = 31, .WarehouseID = 4, .ManualCost = eManualCost, .UnitCost = 9}
+            typLine.ID = Insert(typConnection, "INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID], [ManualCost], [UnitCost], [ProductCostProvisionalFlag]) VALUES (9, 31, 4, @Manual, 9, 1)", New Hashtable From {{"@Manual", CInt(eManualCost)}})
+            Dim typBatch As New cls_SalesOrderBatchDetail With {.SalesOrderID = 9, .SalesOrderLineID = typLine.ID, .ProductID = 31, .SOHQtyShipped = 24}
+            typBatch.ID = Insert(typConnection, "INSERT INTO [SalesOrderBatchDetail] ([SalesOrderID], [SalesOrderLineID], [ProductID], [SOHQtyShipped]) VALUES (9, @LineID, 31, 24)", New Hashtable From {{"@LineID", typLine.ID}})
+            Dim lTransactionID As Long = Insert(typConnection, "INSERT INTO [WMS_StockTransaction] ([PrincipalID], [ProductID], [WarehouseID], [Qty], [TransactionType], [ReferenceID], [ReferenceDetailLineID]) VALUES (-1, 31, 4, -24, 2, 9, @BatchID)", New Hashtable From {{"@BatchID", typBatch.ID}})
+            Insert(typConnection, "INSERT INTO [WMS_ProdWHBatchBinReceiptTransaction] ([ProdWHBatchBinReceiptID], [StockTransactionID], [SOHQty]) VALUES (@ReceiptID, @TransactionID, -24)", New Hashtable From {{"@ReceiptID", lReceiptID}, {"@TransactionID", lTransactionID}})
+            typLine.BatchDetailLines.Add(typBatch)
+            lstLines.Add(typLine)
+        Next
+        typOrder.SalesOrderLines = lstLines.ToArray()
+
+        Assert.True(clsSalesOrderLine.CalcLineUnitCost(typOrder, typConnection))
+
+        Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [UnitCost], [ProductCostProvisionalFlag] FROM [SalesOrderLine] ORDER BY [ID]")
+        Assert.Equal({3.2D, 9D}, dtsLines.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CDec(r("UnitCost"))).ToArray())
+        Assert.Equal({0, 0}, dtsLines.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("ProductCostProvisionalFlag"))).ToArray())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
