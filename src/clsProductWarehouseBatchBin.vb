@@ -1482,7 +1482,7 @@ Public Class clsProductWarehouseBatchBin
                 If .Item("GradeID") > 0 Then
                     ' The grade code is looked up only for graded stock, so ungraded rows keep
                     ' whatever GradeCode they already had.
-                    rowData.Item("GradeCode") = typConnection.prmParameters.GetParamID("PRODUCT_GRADE", ManageParameters.SearchParam_Types.ID, .Item("GradeID"), ManageParameters.SearchParam_SortByTypes.Code)
+                    rowData.Item("GradeCode") = typConnection.prmParameters.GetParamClass("PRODUCT_GRADE", CLng(.Item("GradeID"))).Code
                 End If
                 rowData.Item("UseByDate") = .Item("UseByDate")
                 rowData.Item("MfgDate") = .Item("MfgDate")

@@ -410,4 +410,33 @@ Public Class WarehouseJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnOrderLineIsPickedFromTheBinsHoldingItsGradeUntilItIsFilled()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        CustomerOrderTests.AddOrderNumbering(typConnection)
+        CustomerOrderTests.AddStockRow(typConnection)
+        Dim lGradeID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GRADE", "PRIME", 1)
+        ' Product 31 of grade PRIME: 40 in bin A-01 and 30 in bin B-01 of warehouse 4; the order wants 5 cartons of 12.
+        For Each sBin As String In {"A-01", "B-01"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (4, @Code, @Code)", New Hashtable From {{"@Code", sBin}}))
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [GradeID], [SOHQty]) VALUES (3, 31, 4, @BinID, @GradeID, @Qty)",
+                                                           New Hashtable From {{"@BinID", typConnection.dbcConnector.Identity}, {"@GradeID", lGradeID}, {"@Qty", If(sBin = "A-01", 40, 30)}}))
+        Next
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
+        typOrder.GradeID = lGradeID
+        Assert.NotEqual("", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+        Dim dtsLines As DataSet = clsCustomerOrderLine.GetCustomerLines(typOrder, typConnection)
+        Dim dtsBatches As DataSet = clsCustomerOrderBatchDetail.GetCustomerOrderBatchDetails(typOrder, typConnection)
+        dtsLines.Tables(0).Rows(0)("QtyShipped") = dtsLines.Tables(0).Rows(0)("QtyOrdered")
+
+        Dim decShort As Decimal = clsProductWarehouseBatchBin.AutoPopulateBins(dtsLines, dtsBatches, 0, 5, 4, Today, "CustomerOrderLineID", "QtyShipped", 3, typConnection, False, False, lGradeID, False)
+
+        Assert.Equal(0D, decShort)
+        Dim rowsPicked() As DataRow = dtsBatches.Tables(0).Select("", "BinLocationCode")
+        Assert.Equal({"A-01", "B-01"}, rowsPicked.Select(Function(r) r("BinLocationCode").ToString()).ToArray())
+        Assert.Equal(5D, rowsPicked.Sum(Function(r) CDec(r("QtyShipped"))))
+        Assert.Equal("PRIME", rowsPicked(0)("GradeCode").ToString())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
