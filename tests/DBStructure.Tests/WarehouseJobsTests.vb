@@ -187,6 +187,7 @@ Public Class WarehouseJobsTests
         Assert.Equal("WHC", clsWarehouse_Cached.GetWarehouse_ByBinLocation(lBinID, typConnection).Code)
         clsWarehouse_Cached.Reset(typConnection)
         Assert.Equal("WHD", clsWarehouse_Cached.GetWarehouse_ByBinLocation(lBinID, typConnection).Code)
+        clsWarehouse_Cached.Reset(typConnection)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -323,6 +324,30 @@ Public Class WarehouseJobsTests
         Dim typRead As cls_WMS_ConsolChargeDoc = clsWMSConsolChargeDoc.GetWMS_ConsolChargeDoc(typDoc.ID, typConnection)
         Assert.Equal(6L, typRead.ConsolChargeID)
         Assert.Equal(12L, typRead.DocumentID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsUnitIsAddedEditedAndSeenInTheCachedListOnceTheCacheIsCleared()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsProdAltUOM.ClearProdAltUOMCache(typConnection))
+        Dim lBoxID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "BOX", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([PrincipalID], [Code], [LongDescription]) VALUES (-1, 'BOLT', 'Bolt')"))
+        Dim lProductID As Long = typConnection.dbcConnector.Identity
+        Assert.Empty(clsProdAltUOM.Populate_ProdAltUOM_Cached(-1, lProductID, typConnection))
+
+        Assert.True(clsProdAltUOM.InsertProdAltUOM(New cls_ProdAltUOM With {.PrincipalID = -1, .ProductID = lProductID, .UOMID = lBoxID, .Description = "Box", .ConversionQty = 6}, typConnection))
+        Dim typUnit As cls_ProdAltUOM = clsProdAltUOM.GetProdAltUOM(typConnection, -1, lProductID, lBoxID)
+        typUnit.ConversionQty = 8
+        Assert.True(clsProdAltUOM.UpdateProdAltUOM(typUnit, typConnection))
+
+        Assert.Equal(DBConnector.TrueFalseErrorType.True, clsProdAltUOM.IsExistProdAltUOM(lProductID, -1, lBoxID, typConnection))
+        Assert.Equal(8.0, clsProdAltUOM.GetProdAltUOM(typUnit.ID, typConnection).ConversionQty)
+        ' The cached list keeps what it first read until it is cleared.
+        Assert.Empty(clsProdAltUOM.Populate_ProdAltUOM_Cached(-1, lProductID, typConnection))
+        Assert.True(clsProdAltUOM.ClearProdAltUOMCache(typConnection))
+        Assert.Equal("BOX", Assert.Single(clsProdAltUOM.Populate_ProdAltUOM_Cached(-1, lProductID, typConnection))._UOM_Code)
+        clsProdAltUOM.ClearProdAltUOMCache(typConnection)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
