@@ -141,4 +141,27 @@ Public Class WarehouseStockJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APendingMovementEditedReservesItsNewQuantityInsteadOfTheOld()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim lBatchBinID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0))
+        Dim typLine As New cls_StockMovementLine With {.ProductID = lIDs(3), .UOMID = lIDs(4), .TransferQty = 4}
+        typLine.BatchDetailLines.Add(New cls_StockMovementBatchDetail With {.TransferQty = 4, ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2), .FromProdWHBatchBinID = lBatchBinID})
+        Dim typMovement As New cls_StockMovement With {.FromWarehouseID = lIDs(0), .ToWarehouseID = lIDs(0), .StockMovementDate = Today, .Reference = "Replenish", .StockMovementLines = {typLine}}
+        Assert.True(clsStockMovement.InsertStockMovement(typMovement, True, False, typConnection))
+
+        ' The screen's movement, changed from 4 to 6 and saved again, still pending.
+        typLine.TransferQty = 6
+        typLine.BatchDetailLines(0).TransferQty = 6
+        Assert.True(clsStockMovement.UpdateStockMovement(typMovement, True, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        With typConnection.dbcConnector
+            Assert.Equal(6D, CDec(.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+            Assert.Equal(6D, CDec(.GetDataSet("SELECT [SOHQuantity] FROM [StockMovementBatchDetail] WHERE [StockMovementID] = " & typMovement.ID).Tables(0).Rows.Cast(Of DataRow)().Single()(0)))
+            Assert.Equal(1, .GetDataSet("SELECT [ID] FROM [StockMovementLine] WHERE [StockMovementID] = " & typMovement.ID).Tables(0).Rows.Count)
+        End With
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
