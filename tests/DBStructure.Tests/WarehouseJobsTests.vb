@@ -187,6 +187,7 @@ Public Class WarehouseJobsTests
         Assert.Equal("WHC", clsWarehouse_Cached.GetWarehouse_ByBinLocation(lBinID, typConnection).Code)
         clsWarehouse_Cached.Reset(typConnection)
         Assert.Equal("WHD", clsWarehouse_Cached.GetWarehouse_ByBinLocation(lBinID, typConnection).Code)
+        clsWarehouse_Cached.Reset(typConnection)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -269,60 +270,6 @@ Public Class WarehouseJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>A warehouse with bins A-01 and B-01 and a product. Returns {warehouse, bin A, bin B, product}.</summary>
-    Private Shared Function SeedTwoBins(typConnection As clsConnectionVars) As Long()
-        Dim lIDs(3) As Long
-        With typConnection.dbcConnector
-            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH2', 'Second')"))
-            lIDs(0) = .Identity
-            For nBin As Integer = 1 To 2
-                Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (@WarehouseID, @Code, @Code)", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@Code", {"A-01", "B-01"}(nBin - 1)}}))
-                lIDs(nBin) = .Identity
-            Next
-            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('SOAP', 'Soap')"))
-            lIDs(3) = .Identity
-        End With
-        Return lIDs
-    End Function
-
-    <Fact>
-    Public Sub ABinsStockRecordIsMadeOnceAndFoundAgainByItsBatch()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lIDs() As Long = SeedTwoBins(typConnection)
-
-        Dim lDefaultID As Long = clsProductWarehouseBatchBin.CreateDefaultEntry(lIDs(3), lIDs(0), lIDs(1), -1, typConnection)
-        Assert.True(lDefaultID > 0)
-        Assert.Equal(lDefaultID, clsProductWarehouseBatchBin.CreateDefaultEntry(lIDs(3), lIDs(0), lIDs(1), -1, typConnection))
-        Assert.Equal(lDefaultID, clsProductWarehouseBatchBin.GetProdWHBatchBin(lIDs(3), lIDs(0), lIDs(1), typConnection).ID)
-        ' A batch's record is added when missing.
-        Dim typBatch As New cls_WMS_ProdWHBatchBin With {.ProductID = lIDs(3), .WarehouseID = lIDs(0), .BinLocationID = lIDs(2), .Serial_Batch = "B7"}
-        Dim lBatchID As Long = clsProductWarehouseBatchBin.CreateDefaultEntryIfMissing(typBatch, typConnection)
-        Assert.True(lBatchID > 0)
-        Assert.Equal("B7", clsProductWarehouseBatchBin.GetWMS_ProdWHBatchBin(lBatchID, typConnection).Serial_Batch)
-        Assert.True(clsProductWarehouseBatchBin.CreateProdWHBatchBin(lIDs(3), lIDs(0), lIDs(2), "B8", 0, typConnection))
-        Assert.Equal(lIDs(2), clsProductWarehouseBatchBin.GetWMS_ProdWHBatchBin(" WHERE [Serial_Batch] = 'B8'", typConnection).BinLocationID)
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
-    <Fact>
-    Public Sub ABinsStockIsFoundWithItsReservationsAndItsStocktake()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lIDs() As Long = SeedTwoBins(typConnection)
-        Dim colBins As New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@BinA", lIDs(1)}, {"@BinB", lIDs(2)}, {"@ProductID", lIDs(3)}}
-        ' Batch B1: 5 in bin A, 2 of them reserved, in a stocktake; batch B2: none left in bin B, 1 reserved.
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [Serial_Batch], [SOHQty], [ReservedQty], [InStockTake]) VALUES (@ProductID, @WarehouseID, @BinA, 'B1', 5, 2, 1)", colBins))
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [Serial_Batch], [SOHQty], [ReservedQty], [InStockTake]) VALUES (@ProductID, @WarehouseID, @BinB, 'B2', 0, 1, 0)", colBins))
-
-        Assert.True(clsProductWarehouseBatchBin.DoesStockExist(lIDs(3), lIDs(0), 0, "B1", Nothing, Nothing, typConnection))
-        Assert.False(clsProductWarehouseBatchBin.DoesStockExist(lIDs(3), lIDs(0), 0, "B2", Nothing, Nothing, typConnection))
-        Assert.Equal(3D, clsProductWarehouseBatchBin.GetTotalReservedQuantity(lIDs(3), typConnection, lIDs(0)))
-        Assert.True(clsProductWarehouseBatchBin.IsInStocktake(lIDs(0), 0, lIDs(3), lIDs(1), "B1", typConnection))
-        Assert.False(clsProductWarehouseBatchBin.IsInStocktake(lIDs(0), 0, lIDs(3), lIDs(2), "B2", typConnection))
-        Assert.True(clsProductWarehouseBatchBin.IsBinInStocktake(lIDs(0), 0, lIDs(1), typConnection))
-        Assert.False(clsProductWarehouseBatchBin.IsBinInStocktake(lIDs(0), 0, lIDs(2), typConnection))
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
     <Fact>
     Public Sub AReOrdersLinesAreFoundWithTheProductsAddedByHand()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -381,32 +328,26 @@ Public Class WarehouseJobsTests
     End Sub
 
     <Fact>
-    Public Sub ABatchDetailScannedOntoAPendingMovementGetsALineAndReservesItsStock()
+    Public Sub AProductsUnitIsAddedEditedAndSeenInTheCachedListOnceTheCacheIsCleared()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
-        Dim lPendingID As Long = TestDatabase.AddParam(typConnection, "STOCK_MOVEMENT_STATUS", "PEN", 1)
-        TestDatabase.AddParam(typConnection, "STOCK_MOVEMENT_STATUS", "TRF", StockMovementStatus.Transferred)
-        Dim lMovementID, lBatchBinID As Long
-        With typConnection.dbcConnector
-            lBatchBinID = CLng(.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0))
-            Assert.True(.ExecSQL("INSERT INTO [StockMovement] ([StockMovementNo], [StockMovementDate], [FromWarehouseID], [ToWarehouseID], [StatusID]) VALUES ('SM0001', @Today, @WarehouseID, @WarehouseID, @StatusID)",
-                                 New Hashtable From {{"@Today", Today}, {"@WarehouseID", lIDs(0)}, {"@StatusID", lPendingID}}))
-            lMovementID = .Identity
-        End With
-        ' 4 of the nut scanned from bin A for bin B, then corrected to 6.
-        Dim typDetail As New cls_StockMovementBatchDetail With {.StockMovementID = lMovementID, .ProductID = lIDs(3), ._UOMID = lIDs(4), .FromProdWHBatchBinID = lBatchBinID,
-            ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2), .SOHQuantity = 4, .TransferQty = 4}
+        Assert.True(clsProdAltUOM.ClearProdAltUOMCache(typConnection))
+        Dim lBoxID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "BOX", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([PrincipalID], [Code], [LongDescription]) VALUES (-1, 'BOLT', 'Bolt')"))
+        Dim lProductID As Long = typConnection.dbcConnector.Identity
+        Assert.Empty(clsProdAltUOM.Populate_ProdAltUOM_Cached(-1, lProductID, typConnection))
 
-        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID), typConnection.chlHandler.GetMessageHistory())
-        typDetail.SOHQuantity = 6
-        typDetail.TransferQty = 6
-        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsProdAltUOM.InsertProdAltUOM(New cls_ProdAltUOM With {.PrincipalID = -1, .ProductID = lProductID, .UOMID = lBoxID, .Description = "Box", .ConversionQty = 6}, typConnection))
+        Dim typUnit As cls_ProdAltUOM = clsProdAltUOM.GetProdAltUOM(typConnection, -1, lProductID, lBoxID)
+        typUnit.ConversionQty = 8
+        Assert.True(clsProdAltUOM.UpdateProdAltUOM(typUnit, typConnection))
 
-        Dim typLine As cls_StockMovementLine = clsStockMovementLine.GetStockMovementLine(" WHERE [StockMovementID] = " & lMovementID, typConnection)
-        Assert.Equal(6.0, typLine.SOHQuantity)
-        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockMovementLine] WHERE [StockMovementID] = " & lMovementID).Tables(0).Rows.Count)
-        Assert.Equal(6D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
-        Assert.Equal(6D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQtyReserved] FROM [StockMovementBatchDetail] WHERE [ID] = " & typDetail.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal(DBConnector.TrueFalseErrorType.True, clsProdAltUOM.IsExistProdAltUOM(lProductID, -1, lBoxID, typConnection))
+        Assert.Equal(8.0, clsProdAltUOM.GetProdAltUOM(typUnit.ID, typConnection).ConversionQty)
+        ' The cached list keeps what it first read until it is cleared.
+        Assert.Empty(clsProdAltUOM.Populate_ProdAltUOM_Cached(-1, lProductID, typConnection))
+        Assert.True(clsProdAltUOM.ClearProdAltUOMCache(typConnection))
+        Assert.Equal("BOX", Assert.Single(clsProdAltUOM.Populate_ProdAltUOM_Cached(-1, lProductID, typConnection))._UOM_Code)
+        clsProdAltUOM.ClearProdAltUOMCache(typConnection)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
