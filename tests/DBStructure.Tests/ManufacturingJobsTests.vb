@@ -208,4 +208,23 @@ Public Class ManufacturingJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub JobIsReadBackWithItsOperations()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(MfgJobTests.SeedProduct(typConnection, "FRAME"), lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+
+        Dim typRead As New cls_MFG_Job With {.ID = typJob.ID}
+        Call New clsMFGJobOperation(typConnection).PopulateOperationalLines(typRead)
+
+        Dim typOperation As cls_MFG_JobOperation = Assert.Single(typRead.OperationLines)
+        Assert.Equal("Cut", typOperation.OperationDesc)
+        Assert.Equal(lTube, typOperation.ProductID)
+        Assert.Equal(2.0, CDbl(typOperation.FabricationHours))
+        Assert.Equal(0, New clsMFGJobOperation(typConnection).GetMFGJobOperationLines(typJob.ID + 1).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -17,7 +17,7 @@ Public Class MfgJobTests
     End Function
 
     ''' <summary>A scheduled job for 10 of the product, with one process (a part) and one operation on it.</summary>
-    Private Shared Function NewJob(lProductID As Long, lPartID As Long, lStatusID As Long) As cls_MFG_Job
+    Friend Shared Function NewJob(lProductID As Long, lPartID As Long, lStatusID As Long) As cls_MFG_Job
         Dim typJob As New cls_MFG_Job With {.JobNumber = "JOB-1", .ProductID = lProductID, .Quantity = 10, .OriginalQuantity = 10, .OutstandingQuantity = 10, .StatusID = lStatusID,
                                             .WarehouseID = 3, .FGWarehouseID = 3, .JobDate = #3/1/2027#, .ScheduledStartDate = #3/2/2027#, .ScheduledFinishDate = #3/5/2027#, .DateRequired = #3/6/2027#}
         typJob.Processes = {New cls_MFG_BOMProcess With {.ID = 7, .ProductID = lPartID, .Quantity = 4, .SortingPosition = 1}}
