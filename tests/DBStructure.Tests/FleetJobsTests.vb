@@ -372,4 +372,22 @@ Public Class FleetJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TimeZoneTakesTheNextSummerWhenUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typSydney As New cls_TimeZone With {.Code = "NSW", .Description = "Sydney", .TimeZoneID = "AUS Eastern Standard Time", .Offset = 10, .DSTUsedFlag = YesNoType.Yes}
+        typSydney.DSTDates.Add(New cls_TimeZoneDSTDate With {.StartDate = #2025-10-05 02:00#, .EndDate = #2026-04-05 03:00#})
+        Assert.True(clsTimeZone.InsertTimeZone(typSydney, typConnection))
+
+        Dim typEdit As cls_TimeZone = clsTimeZone.GetTimeZone(typSydney.ID, False, typConnection)
+        typEdit.DSTDates.Add(New cls_TimeZoneDSTDate With {.StartDate = #2026-10-04 02:00#, .EndDate = #2027-04-04 03:00#})
+        Assert.True(clsTimeZone.UpdateTimeZone(typEdit, typConnection))
+
+        Assert.Equal({#2025-10-05 02:00#, #2026-10-04 02:00#}, clsTimeZone.GetTimeZone(typSydney.ID, False, typConnection).DSTDates.Select(Function(d) d.StartDate).OrderBy(Function(d) d).ToArray)
+        Dim typSummer As cls_TimeZoneDSTDate = clsTimeZoneDSTDate.GetTimeZoneDSTDate(" WHERE [TimeZoneID] = " & typSydney.ID & " AND [StartDate] > " & typConnection.dbcConnector.Date2SQL(#2026-06-01#), typConnection)
+        Assert.Equal(#2027-04-04 03:00#, typSummer.EndDate)
+        Assert.Equal(#2027-04-04 03:00#, clsTimeZoneDSTDate.GetTimeZoneDSTDate(typSummer.ID, typConnection).EndDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
