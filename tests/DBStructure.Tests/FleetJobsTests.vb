@@ -90,67 +90,81 @@ Public Class FleetJobsTests
     <Fact>
     Public Sub RetreadRepairRenewsTheTreadLifeAndCancellingItGivesItBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ForgetCachedLists()
+        Try
+            For Each eStatus As eTyreRepairStatus In {eTyreRepairStatus.Entered, eTyreRepairStatus.Repaired, eTyreRepairStatus.Completed, eTyreRepairStatus.Cancelled}
+                TestDatabase.AddParam(typConnection, "TYREREPAIR_STATUS", eStatus.ToString.ToUpper, eStatus)
+            Next
+            TestDatabase.AddAutoNumber(typConnection, "TYREREPAIRS", "TMS_TyreRepairs", "RepairNo", "TR")
+            clsTyreRepairStatusVar.Initialise(typConnection)
+            Dim typType As cls_TMS_TyreType = Nothing
+            Dim typTyre As cls_TMS_Tyre = SaveTyre(typConnection, typType)
+            ' A patch waits at the repairer; a retread comes back done, after 42000 km on the first tread.
+            Assert.True(clsTyreRepairs.InsertTMS_TyreRepairs(New cls_TMS_TyreRepairs With {.RepairType = eTyreRepairType.Patch, .TyreID = typTyre.ID, .RepairDate = #4/1/2026#, .RepairCost = 40,
+                                                                                           .StatusID = clsTyreRepairStatusVar.StatusID_Entered}, typConnection))
+            Assert.True(clsTyreRepairs.InsertTMS_TyreRepairs(New cls_TMS_TyreRepairs With {.RepairType = eTyreRepairType.Retread, .TyreID = typTyre.ID, .RepairDate = #4/2/2026#, .RepairCost = 300, .OtherCost = 25,
+                                                                                           .RetreadKms = 42000, .StatusID = clsTyreRepairStatusVar.StatusID_Repaired}, typConnection))
+
+            Dim typRetreaded As cls_TMS_Tyre = clsTyre.GetTMS_Tyre(typTyre.ID, typConnection)
+            Assert.Equal(1, typRetreaded.CaseActualRetreads)
+            Assert.Equal(80000, typRetreaded.RetreadProposedKms)
+            Assert.Equal(365D, clsTyreRepairs.GetTotalRepairCost(typTyre.ID, typConnection))
+            Assert.True(clsTyreRepairs.IsExist_TyreRepair(typTyre.ID, typConnection))
+            Assert.False(clsTyreRepairs.IsExist_TyreRepair(typTyre.ID, typConnection, 0, eTyreRepairType.Retread))
+            Dim typRepair As cls_TMS_TyreRepairs = clsTyreRepairs.GetTMS_TyreRepairs(" WHERE [RepairType] = " & CInt(eTyreRepairType.Retread), typConnection)
+            Assert.Equal("TR0002", typRepair.RepairNo)
+            Assert.Equal(eTyreRepairStatus.Repaired, clsTyreRepairStatusVar.GetEnumValue(typRepair.StatusID, typConnection))
+
+            ' Cancelled, the retread is taken off the count and the tyre takes back its first tread's distance and target.
+            typRepair.StatusID = clsTyreRepairStatusVar.StatusID_Cancelled
+            Assert.True(clsTyreRepairs.UpdateTMS_TyreRepairs(typRepair, typConnection))
+
+            Dim typRead As cls_TMS_Tyre = clsTyre.GetTMS_Tyre(typTyre.ID, typConnection)
+            Assert.Equal(0, typRead.CaseActualRetreads)
+            Assert.Equal(42000, typRead.RetreadActualKms)
+            Assert.Equal(100000, typRead.RetreadProposedKms)
+            Assert.Equal("CANCELLED", clsTyreRepairStatusVar.GetValue(eTyreRepairStatus.Cancelled, ManageParameters.ReturnTypes.Code, typConnection))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetCachedLists()
+        End Try
+    End Sub
+
+    ''' <summary>The status lists keep their rows in a Shared view loaded from the first database a process uses; each test has a database of its own.</summary>
+    Private Shared Sub ForgetCachedLists()
+        For Each typType As Type In {GetType(clsFatigueReasonVar), GetType(clsTripPlanBreakTypeVar), GetType(clsVehicleStatusVar), GetType(clsWorkDiaryStatusVar)}
+            typType.GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Next
         GetType(clsTyreRepairStatusVar).GetField("_bInitialised", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
         GetType(clsTyreRepairStatusVar).GetField("dtvDataview", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
-        For Each eStatus As eTyreRepairStatus In {eTyreRepairStatus.Entered, eTyreRepairStatus.Repaired, eTyreRepairStatus.Completed, eTyreRepairStatus.Cancelled}
-            TestDatabase.AddParam(typConnection, "TYREREPAIR_STATUS", eStatus.ToString.ToUpper, eStatus)
-        Next
-        TestDatabase.AddAutoNumber(typConnection, "TYREREPAIRS", "TMS_TyreRepairs", "RepairNo", "TR")
-        clsTyreRepairStatusVar.Initialise(typConnection)
-        Dim typType As cls_TMS_TyreType = Nothing
-        Dim typTyre As cls_TMS_Tyre = SaveTyre(typConnection, typType)
-        ' A patch waits at the repairer; a retread comes back done, after 42000 km on the first tread.
-        Assert.True(clsTyreRepairs.InsertTMS_TyreRepairs(New cls_TMS_TyreRepairs With {.RepairType = eTyreRepairType.Patch, .TyreID = typTyre.ID, .RepairDate = #4/1/2026#, .RepairCost = 40,
-                                                                                       .StatusID = clsTyreRepairStatusVar.StatusID_Entered}, typConnection))
-        Assert.True(clsTyreRepairs.InsertTMS_TyreRepairs(New cls_TMS_TyreRepairs With {.RepairType = eTyreRepairType.Retread, .TyreID = typTyre.ID, .RepairDate = #4/2/2026#, .RepairCost = 300, .OtherCost = 25,
-                                                                                       .RetreadKms = 42000, .StatusID = clsTyreRepairStatusVar.StatusID_Repaired}, typConnection))
-
-        Dim typRetreaded As cls_TMS_Tyre = clsTyre.GetTMS_Tyre(typTyre.ID, typConnection)
-        Assert.Equal(1, typRetreaded.CaseActualRetreads)
-        Assert.Equal(80000, typRetreaded.RetreadProposedKms)
-        Assert.Equal(365D, clsTyreRepairs.GetTotalRepairCost(typTyre.ID, typConnection))
-        Assert.True(clsTyreRepairs.IsExist_TyreRepair(typTyre.ID, typConnection))
-        Assert.False(clsTyreRepairs.IsExist_TyreRepair(typTyre.ID, typConnection, 0, eTyreRepairType.Retread))
-        Dim typRepair As cls_TMS_TyreRepairs = clsTyreRepairs.GetTMS_TyreRepairs(" WHERE [RepairType] = " & CInt(eTyreRepairType.Retread), typConnection)
-        Assert.Equal("TR0002", typRepair.RepairNo)
-        Assert.Equal(eTyreRepairStatus.Repaired, clsTyreRepairStatusVar.GetEnumValue(typRepair.StatusID, typConnection))
-
-        ' Cancelled, the retread is taken off the count and the tyre takes back its first tread's distance and target.
-        typRepair.StatusID = clsTyreRepairStatusVar.StatusID_Cancelled
-        Assert.True(clsTyreRepairs.UpdateTMS_TyreRepairs(typRepair, typConnection))
-
-        Dim typRead As cls_TMS_Tyre = clsTyre.GetTMS_Tyre(typTyre.ID, typConnection)
-        Assert.Equal(0, typRead.CaseActualRetreads)
-        Assert.Equal(42000, typRead.RetreadActualKms)
-        Assert.Equal(100000, typRead.RetreadProposedKms)
-        Assert.Equal("CANCELLED", clsTyreRepairStatusVar.GetValue(eTyreRepairStatus.Cancelled, ManageParameters.ReturnTypes.Code, typConnection))
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
     <Fact>
     Public Sub StatusListsOfFleetAndDiariesGiveTheirRowsBothWays()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The lists are kept for the process from the first database that read them.
-        For Each typType As Type In {GetType(clsFatigueReasonVar), GetType(clsTripPlanBreakTypeVar), GetType(clsVehicleStatusVar), GetType(clsWorkDiaryStatusVar)}
-            typType.GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
-        Next
-        Dim lBreachID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "MAXWORK", eFatigueReason.OverMaxWorkHours)
-        Dim lNightRestID As Long = TestDatabase.AddParam(typConnection, "TRIP_PLAN_BREAK_TYPE", "NIGHT", eTripPlanBreakType.NightRest)
-        Dim lAvailableID As Long = TestDatabase.AddParam(typConnection, "VEHICLE_STATUS", "AVAIL", eFleetStatus.Available)
-        Dim lFinalisedID As Long = TestDatabase.AddParam(typConnection, "WORK_DIARY_STATUS", "FINAL", eWorkDiaryStatus.Finalised)
-        TestDatabase.AddParam(typConnection, "WELNEVIK_REGISTER_STATUS", "CREATED", eWELNEVIKRegisterStatus.Created)
+        ForgetCachedLists()
+        Try
+            Dim lBreachID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "MAXWORK", eFatigueReason.OverMaxWorkHours)
+            Dim lNightRestID As Long = TestDatabase.AddParam(typConnection, "TRIP_PLAN_BREAK_TYPE", "NIGHT", eTripPlanBreakType.NightRest)
+            Dim lAvailableID As Long = TestDatabase.AddParam(typConnection, "VEHICLE_STATUS", "AVAIL", eFleetStatus.Available)
+            Dim lFinalisedID As Long = TestDatabase.AddParam(typConnection, "WORK_DIARY_STATUS", "FINAL", eWorkDiaryStatus.Finalised)
+            TestDatabase.AddParam(typConnection, "WELNEVIK_REGISTER_STATUS", "CREATED", eWELNEVIKRegisterStatus.Created)
 
-        Assert.Equal("MAXWORK", clsFatigueReasonVar.GetValue(eFatigueReason.OverMaxWorkHours, typConnection, ManageParameters.ReturnTypes.Code))
-        Assert.Equal(eFatigueReason.OverMaxWorkHours, clsFatigueReasonVar.GetEnumValue(lBreachID, typConnection))
-        Assert.Equal(CStr(lNightRestID), clsTripPlanBreakTypeVar.GetValue(eTripPlanBreakType.NightRest, typConnection, ManageParameters.ReturnTypes.ID))
-        Assert.Equal(eTripPlanBreakType.NightRest, clsTripPlanBreakTypeVar.GetEnumValue(lNightRestID, typConnection))
-        Assert.Equal(CStr(lAvailableID), clsVehicleStatusVar.GetValue(eFleetStatus.Available, typConnection))
-        Assert.Equal(CStr(lFinalisedID), clsWorkDiaryStatusVar.GetValue(eWorkDiaryStatus.Finalised, typConnection, ManageParameters.ReturnTypes.ID))
-        Assert.Equal(eWorkDiaryStatus.Finalised, clsWorkDiaryStatusVar.GetEnumValue(lFinalisedID, typConnection))
-        Assert.Equal("CREATED", New clsWELNEVIKRegisterStatusVar(typConnection).GetValue(eWELNEVIKRegisterStatus.Created, ManageParameters.ReturnTypes.Code, typConnection))
-        ' A status the list lacks gives nothing.
-        Assert.Equal("", clsVehicleStatusVar.GetValue(eFleetStatus.Sold, typConnection))
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+            Assert.Equal("MAXWORK", clsFatigueReasonVar.GetValue(eFatigueReason.OverMaxWorkHours, typConnection, ManageParameters.ReturnTypes.Code))
+            Assert.Equal(eFatigueReason.OverMaxWorkHours, clsFatigueReasonVar.GetEnumValue(lBreachID, typConnection))
+            Assert.Equal(CStr(lNightRestID), clsTripPlanBreakTypeVar.GetValue(eTripPlanBreakType.NightRest, typConnection, ManageParameters.ReturnTypes.ID))
+            Assert.Equal(eTripPlanBreakType.NightRest, clsTripPlanBreakTypeVar.GetEnumValue(lNightRestID, typConnection))
+            Assert.Equal(CStr(lAvailableID), clsVehicleStatusVar.GetValue(eFleetStatus.Available, typConnection))
+            Assert.Equal(CStr(lFinalisedID), clsWorkDiaryStatusVar.GetValue(eWorkDiaryStatus.Finalised, typConnection, ManageParameters.ReturnTypes.ID))
+            Assert.Equal(eWorkDiaryStatus.Finalised, clsWorkDiaryStatusVar.GetEnumValue(lFinalisedID, typConnection))
+            Assert.Equal("CREATED", New clsWELNEVIKRegisterStatusVar(typConnection).GetValue(eWELNEVIKRegisterStatus.Created, ManageParameters.ReturnTypes.Code, typConnection))
+            ' A status the list lacks gives nothing.
+            Assert.Equal("", clsVehicleStatusVar.GetValue(eFleetStatus.Sold, typConnection))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetCachedLists()
+        End Try
     End Sub
 
     <Fact>
@@ -379,11 +393,12 @@ Public Class FleetJobsTests
         typSydney.DSTDates.Add(New cls_TimeZoneDSTDate With {.StartDate = #2025-10-05 02:00#, .EndDate = #2026-04-05 03:00#})
         Assert.True(clsTimeZone.InsertTimeZone(typSydney, typConnection))
 
-        Dim typEdit As cls_TimeZone = clsTimeZone.GetTimeZone(typSydney.ID, False, typConnection)
+        ' Read by its clause: the read by ID keeps each zone for the process, and other tests' databases give out the same IDs.
+        Dim typEdit As cls_TimeZone = clsTimeZone.GetTimeZone(" WHERE [ID] = " & typSydney.ID, False, typConnection)
         typEdit.DSTDates.Add(New cls_TimeZoneDSTDate With {.StartDate = #2026-10-04 02:00#, .EndDate = #2027-04-04 03:00#})
         Assert.True(clsTimeZone.UpdateTimeZone(typEdit, typConnection))
 
-        Assert.Equal({#2025-10-05 02:00#, #2026-10-04 02:00#}, clsTimeZone.GetTimeZone(typSydney.ID, False, typConnection).DSTDates.Select(Function(d) d.StartDate).OrderBy(Function(d) d).ToArray)
+        Assert.Equal({#2025-10-05 02:00#, #2026-10-04 02:00#}, clsTimeZone.GetTimeZone(" WHERE [ID] = " & typSydney.ID, False, typConnection).DSTDates.Select(Function(d) d.StartDate).OrderBy(Function(d) d).ToArray)
         Dim typSummer As cls_TimeZoneDSTDate = clsTimeZoneDSTDate.GetTimeZoneDSTDate(" WHERE [TimeZoneID] = " & typSydney.ID & " AND [StartDate] > " & typConnection.dbcConnector.Date2SQL(#2026-06-01#), typConnection)
         Assert.Equal(#2027-04-04 03:00#, typSummer.EndDate)
         Assert.Equal(#2027-04-04 03:00#, clsTimeZoneDSTDate.GetTimeZoneDSTDate(typSummer.ID, typConnection).EndDate)

@@ -14,21 +14,25 @@ Public Class ManufacturingJobsTests
     Public Sub StatusListsOfManufacturingGiveTheirRowsBothWays()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetCachedLists(GetType(clsMasterBatchStatusVar), GetType(clsRoutingOperationTypeVar), GetType(clsMFGCostUpdateColumVar))
-        ' The master batch statuses are the schema's own rows.
-        Dim lScheduledID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Param] WHERE [Param] = 'MASTER_BATCH_STATUS' AND [Code] = 'SCHEDULED'").Tables(0).Rows(0)(0))
-        Dim lCommentID As Long = TestDatabase.AddParam(typConnection, "ROUTING_OPERATION_TYPE", "COMMENT", eRoutingOperationType.FreeComment)
-        Dim lColumnID As Long = TestDatabase.AddParam(typConnection, "MFG_COST_UPDATE_COLUMNS", "NONE", eMFGCostUpdateColumn.Undefined)
+        Try
+            ' The master batch statuses are the schema's own rows.
+            Dim lScheduledID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Param] WHERE [Param] = 'MASTER_BATCH_STATUS' AND [Code] = 'SCHEDULED'").Tables(0).Rows(0)(0))
+            Dim lCommentID As Long = TestDatabase.AddParam(typConnection, "ROUTING_OPERATION_TYPE", "COMMENT", eRoutingOperationType.FreeComment)
+            Dim lColumnID As Long = TestDatabase.AddParam(typConnection, "MFG_COST_UPDATE_COLUMNS", "NONE", eMFGCostUpdateColumn.Undefined)
 
-        Assert.Equal("CANCELLED", clsMasterBatchStatusVar.GetValue(eMasterBatchStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.Code))
-        Assert.Equal(CStr(lScheduledID), clsMasterBatchStatusVar.GetValue(eMasterBatchStatus.Scheduled, typConnection, ManageParameters.ReturnTypes.ID))
-        Assert.Equal(eMasterBatchStatus.Scheduled, clsMasterBatchStatusVar.GetEnumValue(lScheduledID, typConnection))
-        Assert.Equal("COMMENT", clsRoutingOperationTypeVar.GetValue(eRoutingOperationType.FreeComment, typConnection))
-        Assert.Equal(eRoutingOperationType.FreeComment, clsRoutingOperationTypeVar.GetEnumValue(lCommentID, typConnection))
-        Assert.Equal(CStr(lColumnID), clsMFGCostUpdateColumVar.GetValue(eMFGCostUpdateColumn.Undefined, typConnection, ManageParameters.ReturnTypes.ID))
-        Assert.Equal(eMFGCostUpdateColumn.Undefined, clsMFGCostUpdateColumVar.GetEnumValue(lColumnID, typConnection))
-        ' A status the list lacks gives nothing.
-        Assert.Equal("", clsMasterBatchStatusVar.GetValue(CType(99, eMasterBatchStatus), typConnection))
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+            Assert.Equal("CANCELLED", clsMasterBatchStatusVar.GetValue(eMasterBatchStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.Code))
+            Assert.Equal(CStr(lScheduledID), clsMasterBatchStatusVar.GetValue(eMasterBatchStatus.Scheduled, typConnection, ManageParameters.ReturnTypes.ID))
+            Assert.Equal(eMasterBatchStatus.Scheduled, clsMasterBatchStatusVar.GetEnumValue(lScheduledID, typConnection))
+            Assert.Equal("COMMENT", clsRoutingOperationTypeVar.GetValue(eRoutingOperationType.FreeComment, typConnection))
+            Assert.Equal(eRoutingOperationType.FreeComment, clsRoutingOperationTypeVar.GetEnumValue(lCommentID, typConnection))
+            Assert.Equal(CStr(lColumnID), clsMFGCostUpdateColumVar.GetValue(eMFGCostUpdateColumn.Undefined, typConnection, ManageParameters.ReturnTypes.ID))
+            Assert.Equal(eMFGCostUpdateColumn.Undefined, clsMFGCostUpdateColumVar.GetEnumValue(lColumnID, typConnection))
+            ' A status the list lacks gives nothing.
+            Assert.Equal("", clsMasterBatchStatusVar.GetValue(CType(99, eMasterBatchStatus), typConnection))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetCachedLists(GetType(clsMasterBatchStatusVar), GetType(clsRoutingOperationTypeVar), GetType(clsMFGCostUpdateColumVar))
+        End Try
     End Sub
 
     <Fact>
