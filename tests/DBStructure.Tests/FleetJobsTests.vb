@@ -352,11 +352,16 @@ Public Class FleetJobsTests
         Dim typBuilder As New cls_DWZ_Builder With {.Name = "Company", .Description = "Company details"}
         typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "_ivCompanyInfo", .ViewAlias = "C", .ViewOrder = 1, .JoinType = cls_DWZ_Builder_View.eJoinType.None})
         typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "Name", .FieldAlias = "Company", .FieldOrder = 1})
+        ' A virtual field typed as the spreadsheet import names its type.
+        typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "Copies", .FieldAlias = "Copies", .FieldOrder = 2, .IsVirtual = YesNoType.Yes, .VirtualString = "1 + 1",
+                                                              .SqlDataType = clsDWZ_Builder_Field.GetSQLDataTypeFromOverallType("Integer", typConnection)})
         Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
         Dim typOverBuilder As New cls_DWZ_Form With {._DWZBuilder = clsDWZ_Builder.GetDWZBuilder(typBuilder.ID, typConnection), ._eDataSourceType = enumDWZInputDataSourceType.DWZBuilder}
         Assert.Equal("Company", typOverBuilder.GenerateQueryName(typConnection))
         Dim sBuilderSQL As String = typOverBuilder.GenerateSelect(typConnection, False) & typOverBuilder.GenerateWhere(typConnection) & typOverBuilder.GenerateOrderBy(typConnection)
         Assert.NotNull(typConnection.dbcConnector.GetDataSet(sBuilderSQL).Tables(0).Columns("Company"))
+        Assert.Contains("CAST(1 + 1 AS BIGINT) AS [Copies]", sBuilderSQL)
+        Assert.Equal(cls_DWZ_Builder_Field.enumOverallDataType.Number, typOverBuilder._DWZBuilder.Fields.Single(Function(f) f.FieldAlias = "Copies").OverrallDataType(typConnection))
         typForm.Dispose(typConnection, True)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
