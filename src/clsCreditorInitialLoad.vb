@@ -446,7 +446,7 @@ Public Class clsCreditorInitialLoad
                         If clsRecordLock.CheckLock(typRecLockType, False, typConnection, sLogin, sErrorTitle) _
                                          <> DBConnector.TrueFalseErrorType.False Then
                             htbCreditorLocked.Item(typLoading.CreditorID) = True
-                            cCreditor.GetDetails(typLoading.CreditorID, sCreditorCode, sCreditorName, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+                            cCreditor.GetDetails(typLoading.CreditorID, sCreditorCode, sCreditorName, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                             sErrorMsg = sErrorMsg & ControlChars.Tab & "[" & sCreditorCode & "] " & sCreditorName & " locked by " & sLogin & ControlChars.NewLine
                         Else
                             htbCreditorLocked.Item(typLoading.CreditorID) = False

@@ -586,7 +586,7 @@ ExitPoint:
                     Dim sProductCode As String = ""
                     Dim sProductDesc As String = ""
 
-                    prd.GetDetails(lProductID, sProductCode, sProductDesc, "", "", AdvancedTextBox.eSearchField.Code, _typConnection.chlHandler)
+                    prd.GetDetails(lProductID, sProductCode, sProductDesc, "", "", AdvancedTextBox.eSearchField.ID, _typConnection.chlHandler)
                     _chlHandler.MLMsg_Handler("clsMFGJob_2", vbExclamation, New String() {sProductCode})
                     Return False
                 End If

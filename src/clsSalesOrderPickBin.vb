@@ -313,7 +313,7 @@ Public Class clsSalesOrderPickBin
                     Dim objProduct As New clsProduct
                     Dim strCode As String = ""
                     Dim strDescription As String = ""
-                    objProduct.GetDetails(lKitProductID, strCode, strDescription, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+                    objProduct.GetDetails(lKitProductID, strCode, strDescription, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                     ' The arguments are the kit code, the required component quantity (1234.5
                     ' shows as "1,234.5") and the component code.
                     typConnection.chlHandler.MLMsg_Handler("frmStockMovement_26", MsgBoxStyle.Exclamation, objKitProduct.Code, Format(decKitProductSOHQty, "#,##0.##"), strCode)

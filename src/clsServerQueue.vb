@@ -991,8 +991,8 @@ Public Class clsServerQueue
                             Dim sOrderNo As String = ""
                             Dim clsOrder As New clsCustomerOrder
 
-                            clsCommonFunctions.GetDetail(rowBatchDetail.Item("ProductID"), sProductCode, "", AdvancedTextBox.eSearchField.Code, "Product", "Code", "LongDescription", True, "ProductID", typConnection.chlHandler, "")
-                            clsOrder.GetDetails(rowOrder.Item("CustomerOrderID"), sOrderNo, "", "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+                            clsCommonFunctions.GetDetail(rowBatchDetail.Item("ProductID"), sProductCode, "", AdvancedTextBox.eSearchField.ID, "Product", "Code", "LongDescription", True, "ProductID", typConnection.chlHandler, "")
+                            clsOrder.GetDetails(rowOrder.Item("CustomerOrderID"), sOrderNo, "", "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, New Exception(typConnection.chlHandler.GetMLMessage("clsServerQueue_1", {sProductCode, sOrderNo})), MsgBoxStyle.Critical)
                             Return False
