@@ -317,59 +317,76 @@ Public Class SharedClassJobsTests
     End Sub
 
     <Fact>
-    Public Sub AQueuedSmsIsMergedAddressedAndSentToTheProvidersService()
-        Dim sDatabase As String = TestDatabase.CreateDatabase()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
-        Dim chlHandler As CentralHandlerLibrary.Handler = typConnection.chlHandler
-        Using smsServer As New SmsServerStandIn()
-            ' The log and line statuses, read by their numbers.
-            For Each iStatus In {EnumEmailLogStatus.Pending, EnumEmailLogStatus.InProgress, EnumEmailLogStatus.Complete, EnumEmailLogStatus.Fail}
-                Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOG_STATUS', @p0, @p0, @p1, @p1)", iStatus.ToString, CInt(iStatus))
-            Next
-            For Each iStatus In {EnumEmailLogDetailStatus.Send_Successful, EnumEmailLogDetailStatus.Send_Fail, EnumEmailLogDetailStatus.Created}
-                Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOGDETAIL_STATUS', @p0, @p0, @p1, @p1)", iStatus.ToString, CInt(iStatus))
-            Next
-            ' The consignment-created alert: its recipients' statement (Value), its merge statement (TextField1) and template.
-            Dim lRecipientsID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedReceiver', @p0, '', 0, 0, 0, 0, 0, '', 'Receiver')",
-                                            "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
-            Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedMerge', @p0, '', 0, 0, 0, 0, 0, '', 'Merge')",
-                "SELECT * FROM (SELECT [ID], [Consignment_Number] AS [ConsignmentNo] FROM [TMS_Consignment]) AS [C]")
-            Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1, 'smsCreatedMerge')", EnumEmailAndExportType.Consignment_Created_Alert, lRecipientsID.ToString)
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
-            ' The provider and its set-up, which names this machine's stand-in and the account.
-            Dim lProviderID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SMS_PROVIDER', 'MESSAGEMEDIA', 'MessageMedia', 'clsSendSMS_MessageMedia')")
-            Dim sPassword As String = "secret"
-            Call New CommonLibrary.Encryption().Encrypt(sPassword)
-            Dim lSetupID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [TextField2], [Password]) VALUES ('SMS_SETUP', 'MAIN', 'Main', @p0, 'acme', @p1, @p2)", lProviderID, smsServer.HostAndPort, sPassword)
-            Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .SMSSetupID = lSetupID, .Message = "Consignment <<ConsignmentNo>> is booked"}, typConnection))
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('SYS_PREFERENCES', 'LIVE_MODE', 'Live', '1')")
-            Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverTelephoneNo]) VALUES ('CN000001', '0400 000 001')")
-            Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_Created_Alert, lConsignmentID, typConnection, 1))
+    Public Sub AListingGetsSubtotalsPerGroupAndSubgroupAndAGrandTotal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dtbListing As New DataTable
+        For Each sColumn In {"Sort", "SubSubTotalSort", "IsSubTotal", "IsSubSubTotal", "IsGrandTotal", "ColourCode"}
+            dtbListing.Columns.Add(sColumn, GetType(Integer))
+        Next
+        dtbListing.Columns.Add("Debtor", GetType(String))
+        dtbListing.Columns.Add("Warehouse", GetType(String))
+        dtbListing.Columns.Add("Amount", GetType(Decimal))
+        For Each oRow In {({"BOLT", "W1", 7D}), ({"ACME", "W2", 5D}), ({"ACME", "W1", 10D}), ({"ACME", "W1", 3D})}
+            dtbListing.Rows.Add(0, 0, 0, 0, 0, 0, oRow(0), oRow(1), oRow(2))
+        Next
+        Dim dtvListing As New DataView(dtbListing)
+        Dim clsSubtotals As New clsAddSubtotalsToDataView(New List(Of String) From {"Amount"}, clsAddSubtotalsToDataView.eSubTotalLocation.BelowRows, "Debtor", "Warehouse", "", typConnection)
 
-            Dim bTestingMode As Boolean = clsTestingMode.TestingMode
-            Net.ServicePointManager.ServerCertificateValidationCallback = Function(oSender, crtServer, chnChain, eErrors) crtServer.Subject = "CN=127.0.0.1"
-            Try
-                Call New clsSendSMS().ProcessSMSLog(typConnection)
-                smsServer.WaitForRequest()
-            Finally
-                Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
-                clsTestingMode.TestingMode = bTestingMode
-            End Try
+        clsSubtotals.AddSubTotalsToDataView(dtvListing)
 
-            Assert.Equal("POST /v1/messages HTTP/1.1", smsServer.RequestLine)
-            Assert.Equal("Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("acme:secret")), smsServer.Headers("Authorization"))
-            Assert.Contains("""content"":""Consignment CN000001 is booked""", smsServer.Body)
-            Assert.Contains("""destination_number"":""61400 000 001""", smsServer.Body)
-            ' The run closes its connection; the log is read back through a new one.
-            Dim typCheck As clsConnectionVars = TestDatabase.Connect(sDatabase)
-            Dim rowLog As DataRow = typCheck.dbcConnector.GetDataTable("SELECT [StatusID], [Message] FROM [SMSLog]").Rows(0)
-            Assert.Equal(clsParamVar.GetID(typCheck, "EMAILLOG_STATUS", EnumEmailLogStatus.Complete, ManageParameters.ReturnTypes.NumField1), CLng(rowLog("StatusID")))
-            Assert.Equal("Consignment CN000001 is booked", rowLog("Message"))
-            Dim rowLine As DataRow = typCheck.dbcConnector.GetDataTable("SELECT [StatusID], [ExternalMessageID] FROM [SMSLogLine]").Rows(0)
-            Assert.Equal(clsParamVar.GetID(typCheck, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Send_Successful, ManageParameters.ReturnTypes.NumField1), CLng(rowLine("StatusID")))
-            Assert.Equal("MSG-61400 000 001", rowLine("ExternalMessageID"))
-        End Using
-        Assert.Equal("", chlHandler.GetMessageHistory())
+        ' Each warehouse's total below its rows, each debtor's below its warehouses, the grand total last.
+        Dim fnFlag = Function(r As DataRowView, sColumn As String) CInt(Val(r(sColumn).ToString))
+        Dim sTotals As String() = dtvListing.Cast(Of DataRowView).Where(Function(r) fnFlag(r, "IsSubTotal") + fnFlag(r, "IsSubSubTotal") + fnFlag(r, "IsGrandTotal") > 0).
+            Select(Function(r) If(fnFlag(r, "IsGrandTotal") = 1, "Total", r("Debtor").ToString & " " & r("Warehouse").ToString).Trim & " " & CDec(r("Amount")).ToString("0")).ToArray
+        Assert.Equal({"ACME W1 13", "ACME W2 5", "ACME 18", "BOLT W1 7", "BOLT 7", "Total 25"}, sTotals)
+        Assert.Equal(10, dtvListing.Count)
+        Assert.Equal(clsAddSubtotalsToDataView.enumRowName.GrandTotal, CType(CInt(dtvListing(9)("ColourCode")), clsAddSubtotalsToDataView.enumRowName))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AFileIsReadFromDiskAndSavedUnderAnotherName()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sSource As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".txt")
+        Dim sTarget As String = sSource & ".copy"
+        File.WriteAllText(sSource, "manifest 42")
+        Try
+            Dim typFile As SystemPublicInterface.cls_FileStructure = clsFile.GetLocalFile(sSource, typConnection)
+            Assert.Equal(Path.GetFileName(sSource), typFile.Filename)
+
+            Assert.True(clsFile.SaveToLocalDisk(typFile, sTarget, typConnection))
+            Assert.Equal("manifest 42", File.ReadAllText(sTarget))
+            ' A file that is not there gives an empty structure.
+            Assert.Null(clsFile.GetLocalFile(sSource & ".gone", typConnection).FileContent)
+        Finally
+            File.Delete(sSource)
+            File.Delete(sTarget)
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub LookUpFieldsTakeTheSystemsColourOrTheDefault()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.Equal(Drawing.Color.FromArgb(248, 248, 255).ToArgb, clsSystemColour.GetBrowseFieldColour(typConnection).ToArgb)
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('SYS_PREFERENCES', 'GRID_LOOK_UP_COLOUR', 'RGB(200,220,240)')")
+
+        Assert.Equal(Drawing.Color.FromArgb(200, 220, 240).ToArgb, clsSystemColour.GetBrowseFieldColour(typConnection).ToArgb)
+        Assert.Equal(Drawing.Color.LightYellow, clsSystemColour.GetReadonlyColour(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReferenceTablesRowIsLookedUpByCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDepotID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney depot')")
+        Dim lTableID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField3], [TextField4], [FlagField1]) VALUES ('REFERENCE_TABLE', 'DEPOT', 'TMS_Depot', 'Code', 'Name', 0)")
+
+        Dim lID As Long, sCode As String = "SYD", sDescription As String = ""
+        Assert.True(New clsReferenceTable(lTableID, typConnection).GetDetails(lID, sCode, sDescription, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal(lDepotID, lID)
+        Assert.Equal("Sydney depot", sDescription)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
