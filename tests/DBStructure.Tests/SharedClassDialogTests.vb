@@ -79,4 +79,53 @@ Public Class SharedClassDialogTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AFormsFieldsTakeTheirSetLengthsAndASaveWithinThemPasses()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lMaxID As Long = TestDatabase.AddParam(typConnection, "FIELD_VALIDATION_TYPE", CInt(eFieldValidationType.MaxLength).ToString, 0)
+        Dim lMinID As Long = TestDatabase.AddParam(typConnection, "FIELD_VALIDATION_TYPE", CInt(eFieldValidationType.MinLength).ToString, 0)
+        For Each kv In {New KeyValuePair(Of Long, Integer)(lMaxID, 6), New KeyValuePair(Of Long, Integer)(lMinID, 3)}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [NumField2], [NumField3]) VALUES ('FIELD_VALIDATION', 'CODE', 'frmDebtor', 'txtCode', 'Code length', @Type, @Length)",
+                                                           New Hashtable From {{"@Type", kv.Key}, {"@Length", kv.Value}}))
+        Next
+        Using frmDebtor As New Form With {.Name = "frmDebtor"}
+            Dim pnlFields As New Panel
+            Dim txtCode As New AdvancedTextBox.StdTextBox With {.Name = "txtCode"}
+            pnlFields.Controls.Add(txtCode)
+            frmDebtor.Controls.Add(pnlFields)
+
+            ' Opened: the field inside its panel takes its lengths.
+            Assert.True(clsFieldValidation.SetFormControls(frmDebtor, typConnection))
+            Assert.Equal(6, txtCode.MaxLength)
+            Assert.Equal(3, txtCode.MinLength)
+            txtCode.Text = "ACME"
+            Assert.True(clsFieldValidation.ValidateSave(frmDebtor, typConnection))
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ATimeAndDateTypedShortAreReadBackWhenTheFieldIsLeft()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Using frmEntry As New Form
+            Dim txtWhen As New DateTimeTextBox With {.ConnectionObject = typConnection}
+            Dim txtNext As New TextBox With {.Top = 40}
+            frmEntry.Controls.AddRange({txtWhen, txtNext})
+            frmEntry.Show()
+            ' As the user does: into the field, "1430 020326", then on to the next one.
+            txtWhen.Focus()
+            txtWhen.Text = "1430 020326"
+            txtNext.Focus()
+            Application.DoEvents()
+
+            Assert.Equal(#2026-03-02 14:30#, txtWhen.GetValue())
+            Assert.Equal(#2026-03-02#, txtWhen.GetDateOnly())
+            Assert.Equal(New Date(1, 1, 1, 14, 30, 0), txtWhen.GetTimeOnly())
+            ' The current time is put in with today's date.
+            txtWhen.SetCurrentTimeToText()
+            Assert.Equal(Today, txtWhen.GetDateOnly())
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -389,4 +389,17 @@ Public Class SharedClassJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AShiftsTimeLeftIsItsWorkingHoursLessThePlannedBatches()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' An 8-hour shift with a 30-minute break, 3.5 hours of batches planned at work centre 4 on 2 March.
+        Dim lShiftID As Long = Add(typConnection, "INSERT INTO [Shift] ([Code], [Name], [OverallHours], [BreakMinutes]) VALUES ('DAY', 'Day shift', 8, 30)")
+        For Each dHours In {2.0, 1.5}
+            Add(typConnection, "INSERT INTO [FML_BatchCardPlan] ([WorkCentreID], [ShiftID], [ShiftStartDate], [DurationHours]) VALUES (4, @p0, @p1, @p2)", lShiftID, #2026-03-02 06:00#, dHours)
+        Next
+
+        Assert.Equal(4D, clsPlanMoveScheduledItems.GetAvailableShiftTime(#2026-03-02#, 4, lShiftID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
