@@ -402,4 +402,44 @@ Public Class SharedClassJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TwoRecordsCompareEqualPastTheLinksMarkedToBeIgnored()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLabel As New cls_CustomerOrderShipmentDetailLabel With {.ItemNo = 1, .Barcode = "CN1-1", ._CustomerOrderShipmentDetail = New cls_CustomerOrderShipmentDetail With {.ID = 1}}
+        Dim typSame As New cls_CustomerOrderShipmentDetailLabel With {.ItemNo = 1, .Barcode = "CN1-1", ._CustomerOrderShipmentDetail = New cls_CustomerOrderShipmentDetail With {.ID = 2}}
+        Dim typOther As New cls_CustomerOrderShipmentDetailLabel With {.ItemNo = 1, .Barcode = "CN1-2"}
+        Dim lstUnequal As New List(Of String)
+
+        Assert.True(clsCommonFunctions.EqualClassValues(typConnection, typLabel, typSame, lstUnequal))
+        Assert.False(clsCommonFunctions.EqualClassValues(typConnection, typLabel, typOther, lstUnequal))
+        Assert.Contains(lstUnequal, Function(s) s.Contains("Barcode"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASignedPdfIsKeptOnTheServerAsTheProofOfDeliveryAndAConsignmentCanBeMarkedAsHavingNone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim clsServer As New FileServerStandIn
+        typConnection.chlHandler.ServerInterface = clsServer
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
+        Dim lNoPodID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "NOPOD", eConsignOperStatus.NoPOD)
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000002')")
+        Dim sPdf As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".pdf")
+        File.WriteAllText(sPdf, "%PDF-1.4 signed")
+        Try
+            Dim typPOD As New cls_POD With {.ConsignmentID = lConsignmentID, .ConsignmentNo = "CN000002", .ActualDeliveryTime = #2026-03-03 09:15#, .PODImageFilename = "signed.pdf"}
+
+            Assert.True(clsPOD.SavePOD(typPOD, sPdf, True, typConnection))
+            Dim typKept As SystemPublicInterface.cls_FileStructure = Assert.Single(clsServer.SavedFiles)
+            Assert.Equal("POD_CN000002_1.pdf", typKept.Filename)
+            Assert.Equal("%PDF-1.4 signed", Text.Encoding.ASCII.GetString(typKept.FileContent))
+            Assert.Equal("POD_CN000002_1.pdf", typConnection.dbcConnector.GetDataTable("SELECT [PODImageFilename] FROM [TMS_Consignment]").Rows(0)(0))
+        Finally
+            File.Delete(sPdf)
+        End Try
+        Assert.True(clsPOD.SetConsignmentToNoPOD(lConsignmentID, typConnection))
+        Assert.Equal(lNoPodID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [PhysicalStatusID] FROM [TMS_Consignment]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
