@@ -13,34 +13,43 @@ Public Class SharedClassSmsTests
         Return typConnection.dbcConnector.Identity()
     End Function
 
+    ''' <summary>
+    ''' The consignment-created SMS as set up to send through the provider at sHostAndPort, live, and one consignment with
+    ''' its receiver's phone; returns the consignment's ID.
+    ''' </summary>
+    Private Shared Function SeedConsignmentCreatedSms(typConnection As clsConnectionVars, sHostAndPort As String, sReceiverPhone As String) As Long
+        ' The log and line statuses, read by their numbers.
+        For Each iStatus In {EnumEmailLogStatus.Pending, EnumEmailLogStatus.InProgress, EnumEmailLogStatus.Complete, EnumEmailLogStatus.Fail}
+            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOG_STATUS', @p0, @p0, @p1, @p1)", iStatus.ToString, CInt(iStatus))
+        Next
+        For Each iStatus In {EnumEmailLogDetailStatus.Send_Successful, EnumEmailLogDetailStatus.Send_Fail, EnumEmailLogDetailStatus.Created}
+            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOGDETAIL_STATUS', @p0, @p0, @p1, @p1)", iStatus.ToString, CInt(iStatus))
+        Next
+        ' The consignment-created alert: its recipients' statement (Value), its merge statement (TextField1) and template.
+        Dim lRecipientsID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedReceiver', @p0, '', 0, 0, 0, 0, 0, '', 'Receiver')",
+                                        "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
+        Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedMerge', @p0, '', 0, 0, 0, 0, 0, '', 'Merge')",
+            "SELECT * FROM (SELECT [ID], [Consignment_Number] AS [ConsignmentNo] FROM [TMS_Consignment]) AS [C]")
+        Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1, 'smsCreatedMerge')", EnumEmailAndExportType.Consignment_Created_Alert, lRecipientsID.ToString)
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
+        ' The provider and its set-up, which names this machine's stand-in and the account.
+        Dim lProviderID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SMS_PROVIDER', 'MESSAGEMEDIA', 'MessageMedia', 'clsSendSMS_MessageMedia')")
+        Dim sPassword As String = "secret"
+        Call New CommonLibrary.Encryption().Encrypt(sPassword)
+        Dim lSetupID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [TextField2], [Password]) VALUES ('SMS_SETUP', 'MAIN', 'Main', @p0, 'acme', @p1, @p2)", lProviderID, sHostAndPort, sPassword)
+        Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .SMSSetupID = lSetupID, .Message = "Consignment <<ConsignmentNo>> is booked"}, typConnection))
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('SYS_PREFERENCES', 'LIVE_MODE', 'Live', '1')")
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverTelephoneNo]) VALUES ('CN000001', @p0)", sReceiverPhone)
+        Return lConsignmentID
+    End Function
+
     <Fact>
     Public Sub AQueuedSmsIsMergedAddressedAndSentToTheProvidersService()
         Dim sDatabase As String = TestDatabase.CreateDatabase()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
         Dim chlHandler As CentralHandlerLibrary.Handler = typConnection.chlHandler
         Using smsServer As New SmsServerStandIn()
-            ' The log and line statuses, read by their numbers.
-            For Each iStatus In {EnumEmailLogStatus.Pending, EnumEmailLogStatus.InProgress, EnumEmailLogStatus.Complete, EnumEmailLogStatus.Fail}
-                Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOG_STATUS', @p0, @p0, @p1, @p1)", iStatus.ToString, CInt(iStatus))
-            Next
-            For Each iStatus In {EnumEmailLogDetailStatus.Send_Successful, EnumEmailLogDetailStatus.Send_Fail, EnumEmailLogDetailStatus.Created}
-                Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOGDETAIL_STATUS', @p0, @p0, @p1, @p1)", iStatus.ToString, CInt(iStatus))
-            Next
-            ' The consignment-created alert: its recipients' statement (Value), its merge statement (TextField1) and template.
-            Dim lRecipientsID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedReceiver', @p0, '', 0, 0, 0, 0, 0, '', 'Receiver')",
-                                            "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
-            Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedMerge', @p0, '', 0, 0, 0, 0, 0, '', 'Merge')",
-                "SELECT * FROM (SELECT [ID], [Consignment_Number] AS [ConsignmentNo] FROM [TMS_Consignment]) AS [C]")
-            Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1, 'smsCreatedMerge')", EnumEmailAndExportType.Consignment_Created_Alert, lRecipientsID.ToString)
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
-            ' The provider and its set-up, which names this machine's stand-in and the account.
-            Dim lProviderID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SMS_PROVIDER', 'MESSAGEMEDIA', 'MessageMedia', 'clsSendSMS_MessageMedia')")
-            Dim sPassword As String = "secret"
-            Call New CommonLibrary.Encryption().Encrypt(sPassword)
-            Dim lSetupID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [TextField2], [Password]) VALUES ('SMS_SETUP', 'MAIN', 'Main', @p0, 'acme', @p1, @p2)", lProviderID, smsServer.HostAndPort, sPassword)
-            Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .SMSSetupID = lSetupID, .Message = "Consignment <<ConsignmentNo>> is booked"}, typConnection))
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('SYS_PREFERENCES', 'LIVE_MODE', 'Live', '1')")
-            Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverTelephoneNo]) VALUES ('CN000001', '0400 000 001')")
+            Dim lConsignmentID As Long = SeedConsignmentCreatedSms(typConnection, smsServer.HostAndPort, "0400 000 001")
             Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_Created_Alert, lConsignmentID, typConnection, 1))
 
             Dim bTestingMode As Boolean = clsTestingMode.TestingMode
@@ -66,6 +75,28 @@ Public Class SharedClassSmsTests
             Assert.Equal(clsParamVar.GetID(typCheck, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Send_Successful, ManageParameters.ReturnTypes.NumField1), CLng(rowLine("StatusID")))
             Assert.Equal("MSG-61400 000 001", rowLine("ExternalMessageID"))
         End Using
+        Assert.Equal("", chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnSmsWithNoReceiverNumberIsFailedWithItsReasonAndNotSent()
+        Dim sDatabase As String = TestDatabase.CreateDatabase()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
+        Dim chlHandler As CentralHandlerLibrary.Handler = typConnection.chlHandler
+        Dim lConsignmentID As Long = SeedConsignmentCreatedSms(typConnection, "127.0.0.1:9", "")
+        Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_Created_Alert, lConsignmentID, typConnection, 1))
+        Dim bTestingMode As Boolean = clsTestingMode.TestingMode
+        Try
+            Call New clsSendSMS().ProcessSMSLog(typConnection)
+        Finally
+            clsTestingMode.TestingMode = bTestingMode
+        End Try
+
+        Dim typCheck As clsConnectionVars = TestDatabase.Connect(sDatabase)
+        Dim rowLog As DataRow = typCheck.dbcConnector.GetDataTable("SELECT [StatusID], [ErrorMessage] FROM [SMSLog]").Rows(0)
+        Assert.Equal(clsParamVar.GetID(typCheck, "EMAILLOG_STATUS", EnumEmailLogStatus.Fail, ManageParameters.ReturnTypes.NumField1), CLng(rowLog("StatusID")))
+        Assert.Equal("No recipients found.", rowLog("ErrorMessage"))
+        Assert.Equal(0, typCheck.dbcConnector.GetDataTable("SELECT [ID] FROM [SMSLogLine]").Rows.Count)
         Assert.Equal("", chlHandler.GetMessageHistory())
     End Sub
 
