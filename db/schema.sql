@@ -5870,8 +5870,23 @@ CREATE TABLE [TMS_ConsignmentPallet] (
     [QtyExchange] FLOAT NOT NULL DEFAULT 0
 )
 GO
+-- A consignment's photos, filed from the devices' queue (clsConsignmentPhotos.ProcessPDAConsignmentPhotoQueue copies a
+-- queue row in with INSERT ... SELECT and no column list, so the columns after ID keep the queue's order), and that queue.
 CREATE TABLE [TMS_ConsignmentPhotos] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PDAUID] NVARCHAR(255) NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [EventTypeID] INT NOT NULL DEFAULT 0,
+    [FileName] NVARCHAR(255) NULL,
+    [Latitude] FLOAT NOT NULL DEFAULT 0,
+    [Longitude] FLOAT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE [PDA_ConsignmentPhotoQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PDAUID] NVARCHAR(255) NULL,
     [ConsignmentID] INT NOT NULL DEFAULT 0,
     [EventTypeID] INT NOT NULL DEFAULT 0,
     [FileName] NVARCHAR(255) NULL,
@@ -5879,7 +5894,7 @@ CREATE TABLE [TMS_ConsignmentPhotos] (
     [Longitude] FLOAT NOT NULL DEFAULT 0,
     [LastUpdated] DATETIME NULL,
     [LastUserID] INT NOT NULL DEFAULT 0,
-    [PDAUID] NVARCHAR(255) NULL
+    [FileContent] VARBINARY(MAX) NULL
 )
 GO
 CREATE TABLE [ConsignmentInvoiceDocument] (

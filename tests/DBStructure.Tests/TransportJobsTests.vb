@@ -346,4 +346,29 @@ Public Class TransportJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub QueuedChangesAreMarkedDoneForConsignmentsAndManifestLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typConsignmentTrigger As New cls_TriggerQueue_Consignment With {.TriggerQueueID = 12}
+        Assert.True(clsTriggerQueue_Consignment.InsertConsignmentTrigger(typConsignmentTrigger, typConnection))
+        typConsignmentTrigger = clsTriggerQueue_Consignment.GetConsignmentTrigger(" WHERE [TriggerQueueID] = 12", typConnection)
+        Assert.Equal(0, typConsignmentTrigger.CompletedFlag)
+        typConsignmentTrigger.CompletedFlag = 1
+        typConsignmentTrigger.CompletedDateTime = #3/2/2026 10:30:00 AM#
+        Assert.True(clsTriggerQueue_Consignment.UpdateConsignmentTrigger(typConsignmentTrigger, typConnection))
+        Dim typDone As cls_TriggerQueue_Consignment = clsTriggerQueue_Consignment.GetConsignmentTrigger(typConsignmentTrigger.ID, typConnection)
+        Assert.Equal(1, typDone.CompletedFlag)
+        Assert.Equal(#3/2/2026 10:30:00 AM#, typDone.CompletedDateTime)
+
+        Dim typLineTrigger As New cls_TriggerQueue_ManifestLine With {.TriggerQueueID = 13, .ConsolidationGUID = "G-1"}
+        Assert.True(clsTriggerQueue_ManifestLine.InsertTriggerQueue_ManifestLine(typLineTrigger, typConnection))
+        typLineTrigger = clsTriggerQueue_ManifestLine.GetTriggerQueue_ManifestLine(" WHERE [ConsolidationGUID] = 'G-1'", typConnection)
+        typLineTrigger.CompletedFlag = 1
+        typLineTrigger.CompletedDateTime = #3/2/2026 10:31:00 AM#
+        Assert.True(clsTriggerQueue_ManifestLine.UpdateTriggerQueue_ManifestLine(typLineTrigger, typConnection))
+        Dim typLineDone As cls_TriggerQueue_ManifestLine = clsTriggerQueue_ManifestLine.GetTriggerQueue_ManifestLine(typLineTrigger.ID, typConnection)
+        Assert.Equal(String.Join("|", 13, 1, #3/2/2026 10:31:00 AM#, "G-1"), String.Join("|", typLineDone.TriggerQueueID, typLineDone.CompletedFlag, typLineDone.CompletedDateTime, typLineDone.ConsolidationGUID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
