@@ -321,8 +321,8 @@ Public Class clsConsolidatedConsignmentFunction
 					Next
 					objParentConsign.IsSpecialRequirements = clsCommonFunctions.BooleanToYesNo(bSpecialReqs, typConnection)
 
-					objParentConsign.FinancialStatusID = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.Code)
-					objParentConsign.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.Code)
+					objParentConsign.FinancialStatusID = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+					objParentConsign.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
 					objParentConsign.LastUserID = typConnection.chlHandler.UserID
 					objParentConsign.ZeroCostConsignment = YesNoType.Yes
 					objParentConsign.PricedOK = YesNoType.Yes
@@ -404,8 +404,8 @@ Public Class clsConsolidatedConsignmentFunction
 skilets:
 
 					clsConsignment.SetChargeZone(objParentConsign, typConnection)
-					objParentConsign.FinancialStatusID = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.Code)
-					objParentConsign.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Entered, ManageParameters.ReturnTypes.Code)
+					objParentConsign.FinancialStatusID = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+					objParentConsign.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Entered, ManageParameters.ReturnTypes.NumField1)
 					objParentConsign._PhysicalStatusValue = eConsignOperStatus.Entered
 
 					' The parent is inserted before the children are attached, because child lines
@@ -457,7 +457,7 @@ skilets:
 					objParentConsign.PickupDate = Now().Date
 					objParentConsign.Consignment_Date = Now().Date
 
-					objParentConsign.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.Code)
+					objParentConsign.PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
 					objParentConsign._PhysicalStatusValue = eConsignOperStatus.Confirmed
 
 					If objParentConsign.ConsignmentLines.Length > 0 Then
@@ -678,14 +678,14 @@ skilets:
 			sSQL &= " FROM TMS_Consignment "
 			sSQL &= " WHERE IsConsolidatedParent = " & YesNoType.Yes
 			' Only parents in the listed financial and physical statuses count as open.
-			sSQL &= " AND FinancialStatusID IN (" & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.Code)
-			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Priced, ManageParameters.ReturnTypes.Code)
-			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Invoiced, ManageParameters.ReturnTypes.Code)
-			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Ready, ManageParameters.ReturnTypes.Code)
+			sSQL &= " AND FinancialStatusID IN (" & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Priced, ManageParameters.ReturnTypes.NumField1)
+			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Invoiced, ManageParameters.ReturnTypes.NumField1)
+			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Ready, ManageParameters.ReturnTypes.NumField1)
 			sSQL &= ") "
-			sSQL &= " AND PhysicalStatusID IN (" & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Delivered, ManageParameters.ReturnTypes.Code)
-			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Entered, ManageParameters.ReturnTypes.Code)
-			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.Code)
+			sSQL &= " AND PhysicalStatusID IN (" & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Delivered, ManageParameters.ReturnTypes.NumField1)
+			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+			sSQL &= "," & clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
 			sSQL &= ") "
 			sSQL &= " AND ReceiverID = " & lReceiverID
 			If eUsingRules.HasFlag(enumMergeOntoParentRules.OnlyWhenCreatedToday) Then

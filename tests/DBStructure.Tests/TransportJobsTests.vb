@@ -371,4 +371,22 @@ Public Class TransportJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CarriersItemBarcodeCarriesPostcodeServiceCustomerConsignmentAndItemWithItsCheckDigit()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lServiceID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField2]) VALUES ('SUBCONTRACTOR_SERVICE_CODE', 'PRI', 'Priority', '5')")
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "4242"}
+        typConsignment.ReceiverAddress.Postcode = "2320"
+        typConsignment._SubContractor = New cls_TMS_Subcontractor With {.ServiceCodeID = lServiceID, ._CustomerIdentifier = "AB"}
+        Dim sArticleNumber As String = ""
+        Dim sBarcode2D As String = ""
+
+        ' Priority format: T, postcode, service 05, customer AB00, consignment 004242, item 001, check digit 9.
+        Assert.Equal("T232005AB000042420019", clsConsignmentBarcode.GenerateBarcode(typConsignment, New cls_TMS_CNItemLine With {.ItemNo = 1}, 1, typConnection, clsConsignmentBarcode.enumConsignmentBarcodeFormat.tollpriority, sArticleNumber, sBarcode2D))
+        Assert.Equal("AB00004242001", sArticleNumber)
+        ' No format, no barcode.
+        Assert.Equal("", clsConsignmentBarcode.GenerateBarcode(typConsignment, New cls_TMS_CNItemLine, 2, typConnection, clsConsignmentBarcode.enumConsignmentBarcodeFormat.undefined, sArticleNumber, sBarcode2D))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

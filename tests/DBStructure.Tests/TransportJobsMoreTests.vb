@@ -1,0 +1,93 @@
+''' <summary>More transport jobs on the stand-in database: consignments grouped by receiver under a consolidated parent, the commodities offered to a customer.</summary>
+Public Class TransportJobsMoreTests
+
+    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
+        Dim colParameters As New Hashtable
+        For i As Integer = 0 To oValues.Length - 1
+            colParameters.Add("@p" & i, oValues(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    <Fact>
+    Public Sub ManifestConsignmentsAreGroupedByReceiverOntoTheirOpenParent()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The statuses of an open consolidated parent, with their codes.
+        Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
+        For Each eFin In {eConsignFinStatus.Priced, eConsignFinStatus.Ready, eConsignFinStatus.Invoiced}
+            TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", eFin.ToString.ToUpper, eFin)
+        Next
+        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
+        For Each eOper In {eConsignOperStatus.Entered, eConsignOperStatus.Delivered}
+            TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", eOper.ToString.ToUpper, eOper)
+        Next
+        ' Receiver 21 has an open parent on manifest 9.
+        Dim lParentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [IsConsolidatedParent], [FinancialStatusID], [PhysicalStatusID], [ReceiverID]) VALUES ('CN-P', 1, @p0, @p1, 21)", lFinEnteredID, lConfirmedID)
+        Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [ManifestType]) VALUES (9, @p0, @p1)", lParentID, CInt(e_ManifestType.Delivery))
+        ' The manifest's lines as its screen lists them: the parent, a new consignment for 21, two for 22, one for 23, a pickup for 22.
+        Dim tblLines As New DataTable
+        For Each sColumn As String In {"ConsignmentID", "ReceiverID", "ManifestType", "IsConsolidatedParent"}
+            tblLines.Columns.Add(sColumn, GetType(Long))
+        Next
+        tblLines.Columns.Add("ReceiverName", GetType(String))
+        tblLines.Rows.Add(lParentID, 21, e_ManifestType.Delivery, 1, "Acme")
+        tblLines.Rows.Add(101, 21, e_ManifestType.Delivery, 0, "Acme")
+        tblLines.Rows.Add(102, 22, e_ManifestType.Delivery, 0, "Bolt")
+        tblLines.Rows.Add(103, 22, e_ManifestType.Delivery, 0, "Bolt")
+        tblLines.Rows.Add(104, 23, e_ManifestType.Delivery, 0, "Crane")
+        tblLines.Rows.Add(105, 22, e_ManifestType.Pickup, 0, "Bolt")
+
+        Dim dicReceivers As Dictionary(Of Long, clsConsolidatedConsignmentFunction.ReceiverInfo) = clsConsolidatedConsignmentFunction.CollectReadyManifestItems(9, New DataView(tblLines), typConnection)
+
+        ' 21 joins its parent; 22's two deliveries make a new one; 23's single consignment stays as it is.
+        Assert.Equal({21L, 22L}, dicReceivers.Keys.ToArray())
+        Assert.Equal(lParentID, dicReceivers(21).ConsolidatedParentID)
+        Assert.Equal({102L, 103L}, dicReceivers(22).ChildIDs.ToArray())
+        Assert.Equal("Acme - Add 1 consignments to existing: CN-P," & vbNewLine & "Bolt - Create new with 2 consignments", clsConsolidatedConsignmentFunction.CreateConsolidateInnerMessage(dicReceivers, typConnection))
+        ' The parent is open to this manifest only.
+        Dim lFoundID As Long
+        Assert.False(clsConsolidatedConsignmentFunction.DoesOpenConsolidatedConsignmentExist(typConnection, 21, clsConsolidatedConsignmentFunction.enumMergeOntoParentRules.OnlyIfOnTheSameManifest, lFoundID, "", 10))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CustomersProductListOffersItsOwnAllowedAndOpenCommoditiesButNotBlockedOnes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicCommodities As New Dictionary(Of String, Long)
+        For Each sCode As String In {"GENERAL", "OWN", "LINKED", "OTHERS", "BLOCKED"}
+            dicCommodities(sCode) = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField2]) VALUES ('COMMODITY', @p0, @p0, @p1)", sCode, If(sCode = "OWN", 57, 0))
+        Next
+        ' LINKED is allowed for customer 57, OTHERS for customer 58 alone; BLOCKED is blocked for 57.
+        Dim sLink As String = "INSERT INTO [TMS_CommodityDebtor] ([CommodityID], [DebtorID], [Active], [AllowUse], [BlockUse]) VALUES (@p0, @p1, 1, @p2, @p3)"
+        Add(typConnection, sLink, dicCommodities("LINKED"), 57, 1, 0)
+        Add(typConnection, sLink, dicCommodities("OTHERS"), 58, 1, 0)
+        Add(typConnection, sLink, dicCommodities("BLOCKED"), 57, 0, 1)
+        Dim cboProduct As New DevExpress.XtraEditors.Repository.RepositoryItemComboBox
+
+        clsConsignmentProductCombo.PopulateProductCombo(cboProduct, True, typConnection, 57)
+
+        Assert.Equal({"GENERAL", "LINKED", "OWN"}, cboProduct.Items.Cast(Of clsConsignmentProductCombo.ProductItem).Select(Function(p) p.ProductCode).ToArray())
+        Assert.Equal(dicCommodities("LINKED"), cboProduct.Items.Cast(Of clsConsignmentProductCombo.ProductItem)()(1).ProductID)
+        ' Customer 58 is offered its own link and the open one.
+        Dim lstFor58 As New List(Of clsConsignmentProductCombo.ProductItem)
+        Assert.True(clsConsignmentProductCombo.LoadProductDetails(lstFor58, True, typConnection, 58))
+        Assert.Equal({"BLOCKED", "GENERAL", "OTHERS"}, lstFor58.Select(Function(p) p.ProductCode).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestsPartSavedDeviceUpdateIsFoundForTheStatusItWasQueuedFor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' A device's part-saved departure (update type 5) for manifest 9, and a part-saved update for any other status (4) for manifest 10.
+        Add(typConnection, "INSERT INTO [PDA_ManifestQueue] ([ManifestID], [UpdateType]) VALUES (9, 5)")
+        Add(typConnection, "INSERT INTO [PDA_ManifestQueue] ([ManifestID], [UpdateType]) VALUES (10, 4)")
+
+        Assert.True(clsManifestQueue.DoesPartialSaveRecordsExist(9, e_ManifestStatus.InTransit, typConnection))
+        Assert.False(clsManifestQueue.DoesPartialSaveRecordsExist(9, e_ManifestStatus.Completed, typConnection))
+        Assert.True(clsManifestQueue.DoesPartialSaveRecordsExist(10, e_ManifestStatus.Completed, typConnection))
+        Assert.False(clsManifestQueue.DoesPartialSaveRecordsExist(10, e_ManifestStatus.InTransit, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
