@@ -90,4 +90,78 @@ Public Class TransportJobsMoreTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ItemBarcodeFollowsTheCustomersLabelFormatOrElseTheGeneralOne()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFormat As String = "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('LABEL_BARCODE_FORMAT', @p0, @p0, @p1)"
+        Add(typConnection, sFormat, "CONSIGNMENT", "<CONSIGNMENTNO><ITEMNO>")
+        Dim lAcmeFormatID As Long = Add(typConnection, sFormat, "ACME", "<REFERENCE>-<RECV_POSTCODE>-<LINE_REFERENCE>-<ITEMNO>")
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores", .Active = 1, .ConsignBarcodeFmtID = lAcmeFormatID}
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN0042", .Consignment_Reference = "PO77"}
+        typConsignment.ReceiverAddress.Postcode = "2320"
+        typConsignment.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.ID = 5, .Reference = "L5"}}
+
+        Assert.Equal("CN0042003", clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(typConsignment, 3, 5, typConnection))
+        typConsignment.DebtorID = typDebtor.ID
+        Assert.Equal("PO77-2320-L5-003", clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(typConsignment, 3, 5, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub WebUserIsQueuedAnEmailWhenTheirConsignmentsNumberChanges()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The e-mail queue's statuses, run types and numbering.
+        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim lCreatedID As Long = TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
+        Add(typConnection, "UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @p0", lCreatedID)
+        TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "CONSIGNMENT", EnumEmailLogRunType.Consignment)
+        TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "CONNOTE", EnumEmailLogDetailRunType.ConsignmentNote)
+        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
+        ' Web user Jo sees prices, Kim does not; both have an address.
+        Dim sUser As String = "INSERT INTO [WebUser] ([UserName], [DisplayName], [Active], [HidePricing]) VALUES (@p0, @p0, 1, @p1)"
+        Dim sEmail As String = "INSERT INTO [Email] ([EmailTypeID], [ReferenceID], [ReferenceType], [EmailAddress], [IsDefault]) VALUES (0, @p0, @p1, @p2, 1)"
+        Dim lJoID As Long = Add(typConnection, sUser, "Jo", 0)
+        Add(typConnection, sEmail, lJoID, CInt(ReferenceType.WEBUSER), "jo@example.test")
+        Dim lKimID As Long = Add(typConnection, sUser, "Kim", 1)
+        Add(typConnection, sEmail, lKimID, CInt(ReferenceType.WEBUSER), "kim@example.test")
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000009", .WebUserID = lJoID}
+        typConsignment.ID = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [WebUserID]) VALUES (@p0, @p1)", typConsignment.Consignment_Number, lJoID)
+
+        Assert.True(clsConsignmentEmail.ConsignmentEmail(typConsignment, typConnection))
+
+        ' Queued for the consignment as a changed-number e-mail; the user is told where it goes.
+        Dim rLine As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [RefID], [NumField1] FROM [EmailLogLines]").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(typConsignment.ID, CLng(rLine("RefID")))
+        Assert.Equal(CInt(clsEmail_Consignment.EnumConsignmentEmailType.ForWebUser_ConnoteChanged), CInt(rLine("NumField1")))
+        Assert.EndsWith(" frmInvoiceListing_8: jo@example.test", typConnection.chlHandler.GetMessageHistory())
+        ' Kim's consignments are not e-mailed: it counts as done, and nothing more is queued.
+        typConsignment.WebUserID = lKimID
+        Assert.True(clsConsignmentEmail.ConsignmentEmail(typConsignment, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows.Count)
+        Assert.Equal("kim@example.test", Assert.Single(clsConsignmentEmail.GetReceiverEmail(ReferenceType.WEBUSER, lKimID, typConnection)).EmailAddress)
+        ' Nothing but that one notice was kept.
+        Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbNewLine}, StringSplitOptions.RemoveEmptyEntries))
+    End Sub
+
+    <Fact>
+    Public Sub SuppliersInvoicePdfIsRewrittenWithItsPagesForMerging()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "TransportJobsMoreTests-" & Guid.NewGuid().ToString("N") & ".pdf")
+        Using pdfInvoice As New PdfSharp.Pdf.PdfDocument
+            pdfInvoice.AddPage()
+            pdfInvoice.AddPage().Orientation = PdfSharp.PageOrientation.Landscape
+            pdfInvoice.Save(sFile)
+        End Using
+
+        Using stmRewritten As MemoryStream = clsTMS_ThirdPartyInvoice.ReturnCompatiblePdfFromInputStream(sFile, typConnection)
+            Using pdfRead As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(stmRewritten, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+                Assert.Equal(2, pdfRead.PageCount)
+                Assert.Equal(14, pdfRead.Version)
+            End Using
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        File.Delete(sFile)
+    End Sub
+
 End Class
