@@ -164,4 +164,73 @@ Public Class TransportJobsMoreTests
         File.Delete(sFile)
     End Sub
 
+    <Fact>
+    Public Sub OrdersLatestDeliveryAttemptIsFoundWithItsConfirmedDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOrderType As Long = clsPreDeliveryConfirmation.enumDocumentType.CustomerOrder
+        ' Customer order 44 was confirmed twice: for 5 March, then (second attempt) for 9 March.
+        Dim adtConfirmed() As Date = {#3/5/2026#, #3/9/2026#}
+        For iAttempt As Integer = 1 To 2
+            Dim typLine As New cls_TMS_PreDeliveryConfirmationLine With {.PreDeliveryConfirmationID = 1, .ReferenceTableTypeID = lOrderType, .ReferenceTableID = 44, .AttemptNumber = iAttempt, .ConfirmedDeliveryDate = adtConfirmed(iAttempt - 1)}
+            Assert.True(clsPreDeliveryConfirmationLine.InsertTMS_PreDeliveryConfirmationLine(typLine, typConnection, False))
+        Next
+
+        Dim dtLatest As Date
+        Assert.Equal(2, clsPreDeliveryConfirmationLine.GetPreDeliveryAttempts(lOrderType, 44, typConnection, dtLatest))
+        Assert.Equal(#3/9/2026#, dtLatest)
+        ' An order never confirmed is on its first attempt, its date left as it was.
+        Dim dtNone As Date = #1/1/2026#
+        Assert.Equal(1, clsPreDeliveryConfirmationLine.GetPreDeliveryAttempts(lOrderType, 45, typConnection, dtNone))
+        Assert.Equal(#1/1/2026#, dtNone)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledSubcontractorInvoiceCancelsItsPaymentsAndReopensItsManifest()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The payment statuses are read once for the whole process; they are read afresh from this database, and dropped after.
+        Dim fldStatuses As Reflection.FieldInfo = GetType(clsSubcontractorPaymentStatusVar).GetField("dtvDataview", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        fldStatuses.SetValue(Nothing, Nothing)
+        Try
+            Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", "ENTERED", eSubcontractorPaymentStatus.Entered)
+            Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", "CANCELLED", eSubcontractorPaymentStatus.Cancelled)
+            For Each lInvoiceID As Long In {70, 70, 71}
+                Add(typConnection, "INSERT INTO [SubcontractorPaymentHeader] ([InvoiceID], [StatusID]) VALUES (@p0, @p1)", lInvoiceID, lEnteredID)
+            Next
+            Dim lManifestID As Long = Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [FinancialStatusID]) VALUES ('M1', @p0)", lCancelledID)
+
+            ' Cancelling creditor invoice 70 runs both in one batch, as the invoice's cancellation does.
+            Dim sSQL As String = clsSubcontractorPaymentFunction.GetSQL_CancelSubcontractorPaymentByInvoiceID(70, typConnection) & vbNewLine &
+                                 clsManifestInvoicingFunction.GetSQL_UpdateManifestFinancialStatus(lManifestID, eSubcontractorPaymentStatus.Entered, typConnection)
+            Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, sSQL))
+
+            Assert.Equal(String.Join(";", lCancelledID, lCancelledID, lEnteredID), String.Join(";", typConnection.dbcConnector.GetDataTable("SELECT [StatusID] FROM [SubcontractorPaymentHeader] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+            Assert.Equal(lEnteredID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [FinancialStatusID] FROM [TMS_Manifest]").Rows(0)(0)))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            fldStatuses.SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentsSupplierInvoiceAndManifestsScanFileAreFiledAndFoundAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' A supplier's invoice for consignment 31, filed under its folder, then moved to another.
+        Dim typDocument As New cls_ConsignmentInvoiceDocument With {.ConsignmentID = 31, .Reference = "INV-9", .Filename = "inv9.pdf", .FolderName = "2026-03"}
+        Assert.True(clsConsignmentInvoiceDocument.InsertConsignmentInvoiceDocument(typDocument, typConnection))
+        typDocument = clsConsignmentInvoiceDocument.GetConsignmentInvoiceDocument(" WHERE ConsignmentID = 31", typConnection)
+        typDocument.FolderName = "2026-04"
+        Assert.True(clsConsignmentInvoiceDocument.UpdateConsignmentInvoiceDocument(typDocument, typConnection))
+        Dim typDocRead As cls_ConsignmentInvoiceDocument = clsConsignmentInvoiceDocument.GetConsignmentInvoiceDocument(typDocument.ID, typConnection)
+        Assert.Equal(String.Join("|", 31, "INV-9", "inv9.pdf", "2026-04"), String.Join("|", typDocRead.ConsignmentID, typDocRead.Reference, typDocRead.Filename, typDocRead.FolderName))
+        ' A manifest's scanned run sheet, renamed.
+        Dim typScan As New cls_ConsignmentScanFile With {.ManifestID = 9, .Filename = "M9.tif", .LastUpdated = #3/2/2026#}
+        Assert.True(clsConsignmentScanFile.InsertConsignmentScanFile(typScan, typConnection))
+        typScan = clsConsignmentScanFile.GetConsignmentScanFile(" WHERE ManifestID = 9", typConnection)
+        typScan.Filename = "M9-signed.tif"
+        Assert.True(clsConsignmentScanFile.UpdateConsignmentScanFile(typScan, typConnection))
+        Assert.Equal("M9-signed.tif", clsConsignmentScanFile.GetConsignmentScanFile(typScan.ID, typConnection).Filename)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
