@@ -233,4 +233,53 @@ Public Class TransportJobsMoreTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ReadyConsignmentsAreGroupedByReceiverOntoTodaysOpenParent()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
+        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "ENTERED", eConsignOperStatus.Entered)
+        ' Receiver 21's open parent was entered today, receiver 22's yesterday.
+        Dim sParent As String = "INSERT INTO [TMS_Consignment] ([Consignment_Number], [IsConsolidatedParent], [FinancialStatusID], [PhysicalStatusID], [ReceiverID], [DateEntered]) VALUES (@p0, 1, @p1, @p2, @p3, @p4)"
+        Dim lParentID As Long = Add(typConnection, sParent, "CN-P21", lFinEnteredID, lEnteredID, 21, Now)
+        Add(typConnection, sParent, "CN-P22", lFinEnteredID, lEnteredID, 22, Now.AddDays(-1))
+        ' The consignments marked ready: two for 21, one for 22, and a cancelled one for 23.
+        Dim tblReady As New DataTable
+        For Each sColumn As String In {"ID", "ReceiverID", "StatusValue"}
+            tblReady.Columns.Add(sColumn, GetType(Long))
+        Next
+        tblReady.Columns.Add("ReceiverName", GetType(String))
+        tblReady.Rows.Add(101, 21, eConsignOperStatus.Confirmed, "Acme")
+        tblReady.Rows.Add(102, 21, eConsignOperStatus.Confirmed, "Acme")
+        tblReady.Rows.Add(103, 22, eConsignOperStatus.Confirmed, "Bolt")
+        tblReady.Rows.Add(104, 23, eConsignOperStatus.Cancelled, "Crane")
+
+        Dim dicReceivers As Dictionary(Of Long, clsConsolidatedConsignmentFunction.ReceiverInfo) = clsConsolidatedConsignmentFunction.CollectReadyConsignmentItems(New DataView(tblReady), typConnection)
+
+        Assert.Equal({21L, 22L}, dicReceivers.Keys.ToArray())
+        Assert.Equal(lParentID, dicReceivers(21).ConsolidatedParentID)
+        Assert.Equal("Acme - Add 2 consignments to existing: CN-P21," & vbNewLine & "Bolt - Create new with 1 consignments", clsConsolidatedConsignmentFunction.CreateConsolidateInnerMessage(dicReceivers, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ServiceRunOfDevicePickupsProcessesThemThenClosesItsConnection()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbcConnector As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim chlHandler As CentralHandlerLibrary.Handler = typConnection.chlHandler
+        ' The device reported its arrival at consignment CN000001's sender.
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')")
+        Assert.True(clsTMSPOP.InsertTMS_POP(New cls_TMSPOP With {.ReasonNote = "arrived", .ConsignmentID = lConsignmentID, .ManifestID = 9, .DateArrived = #3/2/2026 9:15:00 AM#}, typConnection))
+        Dim objRun As New clsTMSPOP
+        Dim bComplete As Boolean
+        AddHandler objRun.ProcessingComplete, Sub(oSender, e) bComplete = True
+
+        Assert.True(CBool(objRun.StartProcessPDAPickups(typConnection)))
+
+        ' Done: the service is told, and the connection it was handed is closed and let go.
+        Assert.True(bComplete)
+        Assert.Equal(DBConnector.ConnectStatusType.Closed, dbcConnector.ConnectionStatus)
+        Assert.Null(typConnection.dbcConnector)
+        Assert.Equal("", chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
