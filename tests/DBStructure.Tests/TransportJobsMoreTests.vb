@@ -282,4 +282,44 @@ Public Class TransportJobsMoreTests
         Assert.Equal("", chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub UndoneConsolidationCancelsTheParentAndFreesItsChildren()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The consignment statuses are kept for the whole process; they are read afresh from this database, and dropped after.
+        Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        Dim actClear As Action = Sub()
+                                     GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags).SetValue(Nothing, Nothing)
+                                     GetType(clsConsignmentStatusVar).GetField("_bInitialised", eFlags).SetValue(Nothing, False)
+                                 End Sub
+        actClear()
+        Try
+            Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
+            Dim lFinCancelledID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "CANCELLED", eConsignFinStatus.Cancelled)
+            Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
+            Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CANCELLED", eConsignOperStatus.Cancelled)
+            Dim typStatuses As New clsConsignmentStatusVar(typConnection)
+            ' A confirmed parent with its two children, and an item that points at a child's item.
+            Dim sConsignment As String = "INSERT INTO [TMS_Consignment] ([Consignment_Number], [IsConsolidatedParent], [IsConsolidatedChild], [ConsolidatedParentID], [FinancialStatusID], [PhysicalStatusID], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, '', '', '', '', '')"
+            Dim lParentID As Long = Add(typConnection, sConsignment, "CN-P", 1, 0, 0, lFinEnteredID, lConfirmedID)
+            For Each sChild As String In {"CN-1", "CN-2"}
+                Add(typConnection, sConsignment, sChild, 0, 1, lParentID, lFinCancelledID, lCancelledID)
+            Next
+            Dim lLineID As Long = Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID]) VALUES (@p0)", lParentID)
+            Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ChildCNItemLineID]) VALUES (@p0, 77)", lLineID)
+
+            Assert.True(clsConsolidatedConsignmentFunction.DeconstructParentConsignment(lParentID, typConnection))
+
+            ' The parent is cancelled; its children are free again with the parent's earlier statuses, still marked as children.
+            Dim sStatuses As String = "SELECT [Consignment_Number], [ConsolidatedParentID], [IsConsolidatedChild], [PhysicalStatusID], [FinancialStatusID] FROM [TMS_Consignment] ORDER BY [ID]"
+            Assert.Equal(String.Join(";", String.Join("|", "CN-P", 0, 0, lCancelledID, lFinCancelledID), String.Join("|", "CN-1", 0, 1, lConfirmedID, lFinEnteredID), String.Join("|", "CN-2", 0, 1, lConfirmedID, lFinEnteredID)),
+                         String.Join(";", typConnection.dbcConnector.GetDataTable(sStatuses).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
+            Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [ChildCNItemLineID] FROM [TMS_CNItemLine]").Rows(0)(0)))
+            ' Only the question whether to go on was asked.
+            Assert.EndsWith(" clsConsolidatedConsignmentFunction_2", typConnection.chlHandler.GetMessageHistory().TrimEnd())
+            Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbNewLine}, StringSplitOptions.RemoveEmptyEntries))
+        Finally
+            actClear()
+        End Try
+    End Sub
+
 End Class
