@@ -155,7 +155,7 @@ Public Class clsSendSMS
     Private Shared Function PopulateMessageVariables(ByRef sMessage As String, lDocumentTypeID As Long, lDocumentID As Long, typConnection As clsConnectionVars, Optional lDocumentID_2 As Long = 0) As Boolean
         Try
 
-            Dim dvQueryData As DataView = clsMailMerge.GetMailMergeData(clsParamVar.GetEnum(typConnection, "EXPORT_MAILING_TYPE", lDocumentTypeID), lDocumentID, typConnection, lDocumentID_2)
+            Dim dvQueryData As DataView = clsMailMerge.GetMailMergeData(clsParamVar.GetEnum(typConnection, "EXPORT_MAILING_TYPE", lDocumentTypeID, ManageParameters.ReturnTypes.NumField1), lDocumentID, typConnection, lDocumentID_2)
             If dvQueryData Is Nothing OrElse dvQueryData.Table Is Nothing Then Return False
             ' Having no data row counts as success: the template is kept with its <<Column>>
             ' markers unreplaced.

@@ -199,4 +199,102 @@ Public Class EmailJobsTests
         AssertQueued(typConnection, sFolder, "Issue " & typNote.TxnNo & " is overdue", "Issue_" & typNote.TxnNo & ".pdf", "anna@example.test")
     End Sub
 
+    <Fact>
+    Public Sub AnOverdueTaskOfAnOpenIssueIsMailedToItsAssigneeAndTheIssuesOwner()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
+        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
+        AddEnumParam(typConnection, "SUPPORT_STATUS", "Open", 0)
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Dim lCodeID As Long = AddEnumParam(typConnection, "SUPPORT_TASK_CODE", "ONSITE", 0)
+        Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open, .AllocatedToID = clsUser.GetUserID("ANNA", typConnection), .EstCompDate = Today.AddDays(5)}
+        typNote.SupportTasks.Add(0, New cls_SupportTask With {.Detail = "Replace the cable", .CodeID = lCodeID, .AssignedTo = clsUser.GetUserID("BOB", typConnection), .FollowUpDate = Today.AddDays(-1)})
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Dim sIssues As String = ""
+
+        Assert.True(clsIssuesEmail.FindIssuesAndTasksThatAreOverdue(sIssues, typConnection))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typNote.AllocatedToID)
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+
+        Assert.Equal("Issue Note: " & typNote.TxnNo & " Task Detail: Replace the cable", sIssues)
+        Dim drLine As DataRow = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0).Rows.Cast(Of DataRow).Single
+        Assert.Equal("Issue " & typNote.TxnNo & " is overdue", drLine("Subject").ToString)
+        Assert.Contains("Assigned To: Bob Stone", drLine("Emailbody").ToString)
+        Assert.Equal({"bob@example.test", "anna@example.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ACancelledCustomerOrderIsMailedToItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrderCancelled, EnumEmailLogDetailRunType.CustomerOrderCancelled)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.CustomerOrderCancelled, "MAILMERGE_CUSTOMER_ORDER", "Your order <<CUSTOMERREFERENCE>> is cancelled", "")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [CustomerID], [CustomerReference]) VALUES ('CO-8', @Debtor, 'PO 56')", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Assert.True(New clsEmailLog.CustomerOrderCancelled(typConnection).EmailCustomerOrderCancelled(db.Identity, "PO 56"))
+
+        AssertQueued(typConnection, sFolder, "Your order PO 56 is cancelled", "PO 56", "orders@acme.test", "RefNo")
+    End Sub
+
+    <Fact>
+    Public Sub APalletLoadIsMailedToTheConfiguredAddresses()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.PalletLoad, EnumEmailLogDetailRunType.PalletLoad)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.PalletLoad, "MAILMERGE_PALLET_LOAD", "Pallet load <<LOADNO>>", "Load_<<LOADNO>>")
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Active]) VALUES ('PALLET_LOAD_EMAIL', 'DESPATCH', 'despatch@example.test', 1)"))
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_PalletLoad] ([LoadNo]) VALUES ('PL-3')"))
+
+        Assert.True(New clsEmailLog.PalletLoad(typConnection).EmailPalletLoad(New List(Of Long) From {db.Identity}))
+
+        AssertQueued(typConnection, sFolder, "Pallet load PL-3", "Load_PL-3.pdf", "despatch@example.test")
+    End Sub
+
+    <Fact>
+    Public Sub TheMailServerAndItsLimitsAreTheSystemPreferences()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1]) VALUES ('SYS_PREFERENCES', 'SMTP_SERVER', 'Mail server', 'mail.example.test', 0), ('SYS_PREFERENCES', 'EMAIL_TIMELIMIT', 'Seconds per run', '', 30), ('SYS_PREFERENCES', 'EMAIL_SENDLIMIT', 'Mails per run', '', 100)"))
+
+        ' The settings are read once per process; a caller that changed them reads them again.
+        clsEmailServer.Initialise(typConnection, True)
+
+        Assert.Equal("mail.example.test", clsEmailServer.GetSMTPServer(typConnection))
+        Assert.Equal(30, clsEmailServer.GetEmailTimeLimit(typConnection))
+        Assert.Equal(100, clsEmailServer.GetEmailSendLimit(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AQueuedSmsIsFilledFromItsTemplateAndAddressedToTheDocumentsMobileInTheSitesFormat()
+        Dim sDatabase As String = TestDatabase.CreateDatabase()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
+        Dim db = typConnection.dbcConnector
+        AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        ' The mailing type's Value names the statement that lists the document's mobile numbers.
+        Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_MOBILES', 'SELECT [DestinationTelephoneNo] AS [TelephoneNo] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order mobiles')"))
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @Enum, @Statement, 'MAILMERGE_CUSTOMER_ORDER')",
+                               New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CustomerOrder)}, {"@Statement", CStr(db.Identity)}}))
+        Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Shipped", .TemplateForID = db.Identity, .Message = "Order <<OrderNo>> has shipped"}, typConnection))
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '0', '61')"))
+        Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [DestinationTelephoneNo]) VALUES ('CO-7', '0400 111 222')"))
+        Dim lOrderID As Long = db.Identity
+        Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.CustomerOrder, lOrderID, typConnection))
+        Dim chlHandler = typConnection.chlHandler
+
+        ' The run fills and addresses the messages, sends those of a configured provider, and closes its connection.
+        Call New clsSendSMS().ProcessSMSLog(typConnection)
+
+        Dim dbRead = TestDatabase.Connect(sDatabase).dbcConnector
+        Assert.Equal("Order CO-7 has shipped", dbRead.GetDataTable("SELECT [Message] FROM [SMSLog]").Rows(0)(0).ToString)
+        Assert.Equal({"61400 111 222"}, dbRead.GetDataTable("SELECT [TelephoneNo] FROM [SMSLogLine]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

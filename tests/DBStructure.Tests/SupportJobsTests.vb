@@ -21,6 +21,45 @@ Public Class SupportJobsTests
     End Sub
 
     <Fact>
+    Public Sub TheParameterListsAreReadByTheirEnumValues()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = TestDatabase.AddParam(typConnection, "CRM_STATUS", "OPEN", 0)
+        Dim lClosedID As Long = TestDatabase.AddParam(typConnection, "CRM_STATUS", "CLOSED", 1)
+        Dim lInvoiceRefID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lRescheduledID As Long = TestDatabase.AddParam(typConnection, "TASKPREVFOLLMONTH", "RESCHEDULED", eTaskPrevFollMonth.RunAsRescheduled)
+        Dim lMailTypeID As Long = TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice)
+        Dim lRunTypeID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+
+        Dim objCRM As New clsCRM_StatusVariables(typConnection)
+        Dim objDocRef As New clsDocumentReferenceType(typConnection)
+        Dim objTaskMonth As New clsTaskPrevFollMonthVar(typConnection)
+
+        Assert.Equal({lOpenID, lClosedID}, {objCRM.lStatusID_Open, objCRM.lStatusID_Closed})
+        Assert.Equal(lInvoiceRefID, objDocRef.lDebtorInvoice)
+        Assert.Equal("DINV", objDocRef.GetDocumentRefType(eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.Description, typConnection))
+        Assert.Equal(lRescheduledID, clsTaskPrevFollMonthVar.GetID(eTaskPrevFollMonth.RunAsRescheduled, typConnection))
+        Assert.Equal(eTaskPrevFollMonth.RunAsRescheduled, clsTaskPrevFollMonthVar.GetEnumValue(lRescheduledID, typConnection))
+        Assert.Equal("RESCHEDULED", clsTaskPrevFollMonthVar.GetData(lRescheduledID, ManageParameters.ReturnTypes.Description, typConnection))
+        Assert.Equal("INVOICE", clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.Invoice, typConnection, ManageParameters.ReturnTypes.Code))
+        Assert.Equal(EnumEmailAndExportType.Invoice, clsEmailAndExportTypeVar.GetEnumValue(lMailTypeID, typConnection))
+        Assert.Equal(CStr(lRunTypeID), clsEmailLogRunTypeVar.GetValue(EnumEmailLogRunType.Invoice, typConnection, ManageParameters.ReturnTypes.ID))
+        Assert.Equal("Debtor invoice", New clsBasDocumentTypeVar(typConnection).GetValue(eBasDocumentType.DebtorInvoice, ManageParameters.ReturnTypes.Description, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADataTransferOffersTheActionsOfItsTransferType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lZipID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [DT_ActionType] WHERE [Code] = 'FILE_ZIP'").Rows(0)(0))
+
+        Dim tblEmail As DataTable = clsDT_ActionType.GetActionType(typConnection, EnumTransferType.Email)
+
+        Assert.Equal({"EMAIL_GETEMAIL", "EMAIL_SENDEMAIL", "EMAIL_EXTRACTATTACHMENT"}, tblEmail.Rows.Cast(Of DataRow).Select(Function(r) r("Display").ToString).ToArray)
+        Assert.Equal(EnumActionType.File_Zip, clsDT_ActionType.GetDT_ActionType(typConnection, lZipID).Enum)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ASupportNotesFollowUpsAreKeptAsItsHistoryWhenTheyChange()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
