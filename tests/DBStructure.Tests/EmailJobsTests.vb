@@ -297,4 +297,35 @@ Public Class EmailJobsTests
         Assert.Equal("", chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ASalesOrdersProFormaInvoiceIsMailedToItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesOrder, EnumEmailLogDetailRunType.ProFormaInvoice_SalesOrder)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesOrder, "MAILMERGE_SALES_ORDER", "Pro forma invoice <<ORDERNO>>", "PF_<<ORDERNO>>")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO-5', '1', @Debtor)", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Assert.True(New clsEmailLog.ProFormaInvoice_SalesOrder(typConnection).EmailProFormaInvoice_SalesOrder(db.Identity, "SO-5"))
+
+        AssertQueued(typConnection, sFolder, "Pro forma invoice SO-5-1", "PF_SO-5-1.pdf", "accounts@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentTemplateLetterIsMergedAndMailedToTheDebtor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.Document_Template, EnumEmailLogDetailRunType.Document_Template)
+        Dim lTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "DOCUMENT_TEMPLATE").ID
+        Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lTypeID, .DirectoryPath = sFolder}, typConnection))
+        Dim typTemplate As New cls_DocumentTemplate With {.Template_Code = "OVERDUE", .Template_Name = "Overdue reminder", .Subject = "Account <<DEBTORNO>> is overdue", .Sender = "accounts@example.test"}
+        Assert.True(clsDocumentTemplate.InsertDocumentTemplate(typTemplate, typConnection))
+        typTemplate = clsDocumentTemplate.GetDocumentTemplate(" WHERE [Template_Code] = 'OVERDUE'", typConnection)
+        File.WriteAllText(Path.Combine(sFolder, "OVERDUE.RTF"), "{\rtf1\ansi Please pay your account.}")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+
+        Assert.True(New clsEmailLog.DocumentTemplate(typConnection).EmailDocumentTemplate(typTemplate.ID, lDebtorID))
+
+        AssertQueued(typConnection, sFolder, "Account ACME is overdue", CStr(typTemplate.ID), "accounts@acme.test", "NumField1")
+    End Sub
+
 End Class

@@ -48,6 +48,21 @@ Public Class SupportJobsTests
     End Sub
 
     <Fact>
+    Public Sub ATasksFrequencyIsDescribedInWordsAndCopiedWithItsOwnDays()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFrequency As New cls_TaskFrequency(typConnection) With {.ScheduleType = eTaskScheduleType.IntervalSeconds, .Seconds = 300, .ExcludeWeekends = DBConnector.YesNoType.Yes,
+                                                                      .ScheduleStartTime = #8:30:00 AM#, .ScheduleEndTime = #5:00:00 PM#}
+        typFrequency.TaskScheduleDayTime.Add(New cls_TaskScheduleDayTime With {.SchedDay = 1, .TimeFrom = "09:00"})
+
+        Dim typCopy As cls_TaskFrequency = CType(typFrequency.Clone(), cls_TaskFrequency)
+        typCopy.TaskScheduleDayTime(0).SchedDay = 15
+
+        Assert.Equal("Executes task every 300 seconds, except on Weekends. From 08:30 until 17:00." & vbCrLf, typFrequency.Describe(True))
+        Assert.Equal(1, typFrequency.TaskScheduleDayTime(0).SchedDay)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ADataTransferOffersTheActionsOfItsTransferType()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lZipID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [DT_ActionType] WHERE [Code] = 'FILE_ZIP'").Rows(0)(0))
