@@ -181,7 +181,7 @@ Public Class clsDTEmail
             sSearch = "Content-Transfer-Encoding: "
             ' Searches backwards from 500 characters past the marker, so the nearest preceding
             ' Content-Transfer-Encoding header wins, even one that sits well before the marker.
-            iStart = sFileContent.Substring(0, iAttachmentIdentifierIndex + 500).LastIndexOf(sSearch)
+            iStart = sFileContent.Substring(0, Math.Min(iAttachmentIdentifierIndex + 500, sFileContent.Length)).LastIndexOf(sSearch)
             If iStart < 0 Then Exit Try
             iStart = iStart + sSearch.Length
 

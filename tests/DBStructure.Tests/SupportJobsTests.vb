@@ -63,6 +63,25 @@ Public Class SupportJobsTests
     End Sub
 
     <Fact>
+    Public Sub TheAttachmentsOfSavedMailsAreExtractedToTheTargetFolder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sWork As String = Path.Combine(Path.GetTempPath(), "SupportJobsTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sWork, "in"))
+        Dim sCsv As String = "OrderNo,Qty" & vbCrLf & "CO-7,12" & vbCrLf
+        File.WriteAllText(Path.Combine(sWork, "in", "000000000001.eml"), String.Join(vbCrLf, {
+            "From: orders@acme.test", "Subject: Orders", "Content-Type: multipart/mixed; boundary=""XX""", "",
+            "--XX", "Content-Type: text/plain", "", "Today's orders are attached.", "",
+            "--XX", "Content-Type: text/csv; name=""orders.csv""", "Content-Transfer-Encoding: base64", "Content-Disposition: attachment; filename=""orders.csv""", "",
+            Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(sCsv)), "", "--XX--", ""}))
+
+        Assert.True(clsDTEmail.ExtractAttachment(typConnection, New cls_DT_Action With {.SourceDirectory = Path.Combine(sWork, "in"), .TargetDirectory = Path.Combine(sWork, "out")}))
+
+        Assert.Equal(sCsv, File.ReadAllText(Path.Combine(sWork, "out", "orders.csv")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sWork, True)
+    End Sub
+
+    <Fact>
     Public Sub ADataTransferOffersTheActionsOfItsTransferType()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lZipID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [DT_ActionType] WHERE [Code] = 'FILE_ZIP'").Rows(0)(0))
