@@ -328,4 +328,54 @@ Public Class EmailJobsTests
         AssertQueued(typConnection, sFolder, "Account ACME is overdue", CStr(typTemplate.ID), "accounts@acme.test", "NumField1")
     End Sub
 
+    <Fact>
+    Public Sub ARejectedImportedOrderIsMailedToItsCustomerWithTheFileItCameIn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.RejectedCustomerOrder, EnumEmailLogDetailRunType.RejectedCustomerOrder)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.RejectedCustomerOrder, "MAILMERGE_REJECTED_CUSTOMER_ORDER", "Order <<CUSTOMERREFERENCE>> in <<FILENAME>> was rejected", "")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
+        Dim typOrder As New cls_CustomerOrder With {.CustomerID = lDebtorID, .Reference = "R-1", .CustomerReference = "PO 57"}
+
+        Assert.True(New clsEmailLog.RejectedCustomerOrder(typConnection).EmailRejectedOrder(typOrder, "orders_0612.csv", 0))
+
+        AssertQueued(typConnection, sFolder, "Order PO 57 in orders_0612.csv was rejected", "R-1", "orders@acme.test", "RefNo")
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoicesConsignmentSummaryIsMailedToItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.ConsignInvoiceCustSummary, EnumEmailLogDetailRunType.ConsignInvoiceCustSummary)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.ConsignInvoiceCustSummary, "MAILMERGE_CONSIGNMENT_INVOICE_SUMMARY", "Consignments on invoice <<INVOICENO>>", "Summary_<<INVOICENO>>.pdf")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [TotalAmount]) VALUES ('INV-10', @Debtor, 250)", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoiceCustSummary(db.Identity, "INV-10"))
+
+        AssertQueued(typConnection, sFolder, "Consignments on invoice INV-10", "Summary_INV-10.pdf", "accounts@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub TheCustomerOrderImportExceptionsAreMailedToTheRecipientsOfTheirScheduledTask()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrderImportExceptions, EnumEmailLogDetailRunType.CustomerOrderImportExceptions)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.CustomerOrderImportExceptions, "MAILMERGE_CO_IMPORT_EXCEPTIONS", "Order import exceptions", "Exceptions")
+        Dim lRecipientsID As Long = AddEnumParam(typConnection, "TASKSCHEDULECONFIG", "CO_IMPEXCEP_RECIPIENTS", 0)
+        Dim typSchedule As New cls_TaskSchedule(typConnection) With {.ScheduleName = "Import exceptions", .Description = "Nightly import exceptions"}
+        typSchedule.TaskFrequency.ScheduleType = eTaskScheduleType.RunManuallyOnRequest
+        typSchedule.TaskScheduleConfig.Add(New cls_TaskScheduleConfig With {.TaskConfigID = lRecipientsID, .ConfigValue = "orders@example.test;sales@example.test"})
+        Assert.True(clsTaskSchedule.SaveTaskSchedule(typSchedule, typConnection, False))
+
+        Assert.True(New clsEmailLog.SendCOImportExceptions(typConnection).EmailCOImportExceptions(typSchedule.ID, "Nightly import exceptions"))
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+
+        Dim drLine As DataRow = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0).Rows.Cast(Of DataRow).Single
+        Assert.Equal("Order import exceptions", drLine("Subject").ToString)
+        Assert.Equal(CInt(eEmailAttachFileType.CSV), CInt(db.GetDataTable("SELECT [NumField1] FROM [EmailLogLines]").Rows(0)(0)))
+        Assert.Equal({"orders@example.test", "sales@example.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
