@@ -176,4 +176,41 @@ Public Class SupportJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ADriversDocumentsAreReplacedWhenTheDriverIsSaved()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typDriver As New cls_TMS_Driver With {.EmployeeNo = "E042", .Name = "Sam Jones"}
+        typDriver.DriverDocuments.Add(New cls_TMS_DriverDocument With {.FileName = "E042_licence.pdf", .DisplayFileName = "Licence", .WhenAdded = #2026-06-01#})
+        typDriver.DriverDocuments.Add(New cls_TMS_DriverDocument With {.FileName = "E042_medical.pdf", .DisplayFileName = "Medical", .WhenAdded = #2026-06-02#})
+        Assert.True(clsDriver.InsertDriver(typDriver, typConnection))
+
+        typDriver.DriverDocuments.RemoveAt(0)
+        Assert.True(clsDriver.UpdateDriver(typDriver, typConnection))
+
+        Dim typRead As cls_TMS_DriverDocument = clsDriverDocument.GetTMS_DriverDocument(" WHERE [DriverID] = " & typDriver.ID, typConnection)
+        Assert.Equal("Medical", typRead.DisplayFileName)
+        Assert.Equal(typRead.ID, clsDriverDocument.GetTMS_DriverDocument(typRead.ID, typConnection).ID)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [TMS_DriverDocument]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APendingMailRunIsNumberedAndFoundByItsNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
+        Dim lRunTypeID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+        Dim lPendingID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim typHeader As New cls_EmailLogHeader With {.RunningTypeID = lRunTypeID, .StatusID = lPendingID, .EmailAndExportType = EnumEmailAndExportType.Invoice}
+        Assert.True(clsEmailLogHeader.InsertEmailLogHeaderForPending(typHeader, typConnection))
+        Dim lID As Long, sRunningNo As String = "EL0001"
+
+        Assert.True(New clsEmailLogHeader().GetDetails(lID, sRunningNo, "", "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+
+        Assert.Equal(typHeader.ID, lID)
+        Dim typRead As cls_EmailLogHeader = clsEmailLogHeader.GetEmailLogHeader(lID, typConnection)
+        Assert.Equal({lRunTypeID, lPendingID}, {typRead.RunningTypeID, typRead.StatusID})
+        Assert.Equal(CInt(EnumEmailAndExportType.Invoice), typRead.EmailAndExportType)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
