@@ -199,4 +199,183 @@ Public Class EmailJobsTests
         AssertQueued(typConnection, sFolder, "Issue " & typNote.TxnNo & " is overdue", "Issue_" & typNote.TxnNo & ".pdf", "anna@example.test")
     End Sub
 
+    <Fact>
+    Public Sub AnOverdueTaskOfAnOpenIssueIsMailedToItsAssigneeAndTheIssuesOwner()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
+        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
+        AddEnumParam(typConnection, "SUPPORT_STATUS", "Open", 0)
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Dim lCodeID As Long = AddEnumParam(typConnection, "SUPPORT_TASK_CODE", "ONSITE", 0)
+        Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open, .AllocatedToID = clsUser.GetUserID("ANNA", typConnection), .EstCompDate = Today.AddDays(5)}
+        typNote.SupportTasks.Add(0, New cls_SupportTask With {.Detail = "Replace the cable", .CodeID = lCodeID, .AssignedTo = clsUser.GetUserID("BOB", typConnection), .FollowUpDate = Today.AddDays(-1)})
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Dim sIssues As String = ""
+
+        Assert.True(clsIssuesEmail.FindIssuesAndTasksThatAreOverdue(sIssues, typConnection))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typNote.AllocatedToID)
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+
+        Assert.Equal("Issue Note: " & typNote.TxnNo & " Task Detail: Replace the cable", sIssues)
+        Dim drLine As DataRow = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0).Rows.Cast(Of DataRow).Single
+        Assert.Equal("Issue " & typNote.TxnNo & " is overdue", drLine("Subject").ToString)
+        Assert.Contains("Assigned To: Bob Stone", drLine("Emailbody").ToString)
+        Assert.Equal({"bob@example.test", "anna@example.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ACancelledCustomerOrderIsMailedToItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrderCancelled, EnumEmailLogDetailRunType.CustomerOrderCancelled)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.CustomerOrderCancelled, "MAILMERGE_CUSTOMER_ORDER", "Your order <<CUSTOMERREFERENCE>> is cancelled", "")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [CustomerID], [CustomerReference]) VALUES ('CO-8', @Debtor, 'PO 56')", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Assert.True(New clsEmailLog.CustomerOrderCancelled(typConnection).EmailCustomerOrderCancelled(db.Identity, "PO 56"))
+
+        AssertQueued(typConnection, sFolder, "Your order PO 56 is cancelled", "PO 56", "orders@acme.test", "RefNo")
+    End Sub
+
+    <Fact>
+    Public Sub APalletLoadIsMailedToTheConfiguredAddresses()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.PalletLoad, EnumEmailLogDetailRunType.PalletLoad)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.PalletLoad, "MAILMERGE_PALLET_LOAD", "Pallet load <<LOADNO>>", "Load_<<LOADNO>>")
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Active]) VALUES ('PALLET_LOAD_EMAIL', 'DESPATCH', 'despatch@example.test', 1)"))
+        Assert.True(db.ExecSQL("INSERT INTO [WMS_PalletLoad] ([LoadNo]) VALUES ('PL-3')"))
+
+        Assert.True(New clsEmailLog.PalletLoad(typConnection).EmailPalletLoad(New List(Of Long) From {db.Identity}))
+
+        AssertQueued(typConnection, sFolder, "Pallet load PL-3", "Load_PL-3.pdf", "despatch@example.test")
+    End Sub
+
+    <Fact>
+    Public Sub TheMailServerAndItsLimitsAreTheSystemPreferences()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1]) VALUES ('SYS_PREFERENCES', 'SMTP_SERVER', 'Mail server', 'mail.example.test', 0), ('SYS_PREFERENCES', 'EMAIL_TIMELIMIT', 'Seconds per run', '', 30), ('SYS_PREFERENCES', 'EMAIL_SENDLIMIT', 'Mails per run', '', 100)"))
+
+        ' The settings are read once per process; a caller that changed them reads them again.
+        clsEmailServer.Initialise(typConnection, True)
+
+        Assert.Equal("mail.example.test", clsEmailServer.GetSMTPServer(typConnection))
+        Assert.Equal(30, clsEmailServer.GetEmailTimeLimit(typConnection))
+        Assert.Equal(100, clsEmailServer.GetEmailSendLimit(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AQueuedSmsIsFilledFromItsTemplateAndAddressedToTheDocumentsMobileInTheSitesFormat()
+        Dim sDatabase As String = TestDatabase.CreateDatabase()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
+        Dim db = typConnection.dbcConnector
+        AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        ' The mailing type's Value names the statement that lists the document's mobile numbers.
+        Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_MOBILES', 'SELECT [DestinationTelephoneNo] AS [TelephoneNo] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order mobiles')"))
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @Enum, @Statement, 'MAILMERGE_CUSTOMER_ORDER')",
+                               New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CustomerOrder)}, {"@Statement", CStr(db.Identity)}}))
+        Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Shipped", .TemplateForID = db.Identity, .Message = "Order <<OrderNo>> has shipped"}, typConnection))
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '0', '61')"))
+        Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [DestinationTelephoneNo]) VALUES ('CO-7', '0400 111 222')"))
+        Dim lOrderID As Long = db.Identity
+        Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.CustomerOrder, lOrderID, typConnection))
+        Dim chlHandler = typConnection.chlHandler
+
+        ' The run fills and addresses the messages, sends those of a configured provider, and closes its connection.
+        Call New clsSendSMS().ProcessSMSLog(typConnection)
+
+        Dim dbRead = TestDatabase.Connect(sDatabase).dbcConnector
+        Assert.Equal("Order CO-7 has shipped", dbRead.GetDataTable("SELECT [Message] FROM [SMSLog]").Rows(0)(0).ToString)
+        Assert.Equal({"61400 111 222"}, dbRead.GetDataTable("SELECT [TelephoneNo] FROM [SMSLogLine]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASalesOrdersProFormaInvoiceIsMailedToItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesOrder, EnumEmailLogDetailRunType.ProFormaInvoice_SalesOrder)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesOrder, "MAILMERGE_SALES_ORDER", "Pro forma invoice <<ORDERNO>>", "PF_<<ORDERNO>>")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO-5', '1', @Debtor)", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Assert.True(New clsEmailLog.ProFormaInvoice_SalesOrder(typConnection).EmailProFormaInvoice_SalesOrder(db.Identity, "SO-5"))
+
+        AssertQueued(typConnection, sFolder, "Pro forma invoice SO-5-1", "PF_SO-5-1.pdf", "accounts@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentTemplateLetterIsMergedAndMailedToTheDebtor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.Document_Template, EnumEmailLogDetailRunType.Document_Template)
+        Dim lTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "DOCUMENT_TEMPLATE").ID
+        Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lTypeID, .DirectoryPath = sFolder}, typConnection))
+        Dim typTemplate As New cls_DocumentTemplate With {.Template_Code = "OVERDUE", .Template_Name = "Overdue reminder", .Subject = "Account <<DEBTORNO>> is overdue", .Sender = "accounts@example.test"}
+        Assert.True(clsDocumentTemplate.InsertDocumentTemplate(typTemplate, typConnection))
+        typTemplate = clsDocumentTemplate.GetDocumentTemplate(" WHERE [Template_Code] = 'OVERDUE'", typConnection)
+        File.WriteAllText(Path.Combine(sFolder, "OVERDUE.RTF"), "{\rtf1\ansi Please pay your account.}")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+
+        Assert.True(New clsEmailLog.DocumentTemplate(typConnection).EmailDocumentTemplate(typTemplate.ID, lDebtorID))
+
+        AssertQueued(typConnection, sFolder, "Account ACME is overdue", CStr(typTemplate.ID), "accounts@acme.test", "NumField1")
+    End Sub
+
+    <Fact>
+    Public Sub ARejectedImportedOrderIsMailedToItsCustomerWithTheFileItCameIn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.RejectedCustomerOrder, EnumEmailLogDetailRunType.RejectedCustomerOrder)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.RejectedCustomerOrder, "MAILMERGE_REJECTED_CUSTOMER_ORDER", "Order <<CUSTOMERREFERENCE>> in <<FILENAME>> was rejected", "")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
+        Dim typOrder As New cls_CustomerOrder With {.CustomerID = lDebtorID, .Reference = "R-1", .CustomerReference = "PO 57"}
+
+        Assert.True(New clsEmailLog.RejectedCustomerOrder(typConnection).EmailRejectedOrder(typOrder, "orders_0612.csv", 0))
+
+        AssertQueued(typConnection, sFolder, "Order PO 57 in orders_0612.csv was rejected", "R-1", "orders@acme.test", "RefNo")
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoicesConsignmentSummaryIsMailedToItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.ConsignInvoiceCustSummary, EnumEmailLogDetailRunType.ConsignInvoiceCustSummary)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.ConsignInvoiceCustSummary, "MAILMERGE_CONSIGNMENT_INVOICE_SUMMARY", "Consignments on invoice <<INVOICENO>>", "Summary_<<INVOICENO>>.pdf")
+        Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [TotalAmount]) VALUES ('INV-10', @Debtor, 250)", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoiceCustSummary(db.Identity, "INV-10"))
+
+        AssertQueued(typConnection, sFolder, "Consignments on invoice INV-10", "Summary_INV-10.pdf", "accounts@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub TheCustomerOrderImportExceptionsAreMailedToTheRecipientsOfTheirScheduledTask()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrderImportExceptions, EnumEmailLogDetailRunType.CustomerOrderImportExceptions)
+        AddMailing(typConnection, sFolder, EnumEmailAndExportType.CustomerOrderImportExceptions, "MAILMERGE_CO_IMPORT_EXCEPTIONS", "Order import exceptions", "Exceptions")
+        Dim lRecipientsID As Long = AddEnumParam(typConnection, "TASKSCHEDULECONFIG", "CO_IMPEXCEP_RECIPIENTS", 0)
+        Dim typSchedule As New cls_TaskSchedule(typConnection) With {.ScheduleName = "Import exceptions", .Description = "Nightly import exceptions"}
+        typSchedule.TaskFrequency.ScheduleType = eTaskScheduleType.RunManuallyOnRequest
+        typSchedule.TaskScheduleConfig.Add(New cls_TaskScheduleConfig With {.TaskConfigID = lRecipientsID, .ConfigValue = "orders@example.test;sales@example.test"})
+        Assert.True(clsTaskSchedule.SaveTaskSchedule(typSchedule, typConnection, False))
+
+        Assert.True(New clsEmailLog.SendCOImportExceptions(typConnection).EmailCOImportExceptions(typSchedule.ID, "Nightly import exceptions"))
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+
+        Dim drLine As DataRow = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0).Rows.Cast(Of DataRow).Single
+        Assert.Equal("Order import exceptions", drLine("Subject").ToString)
+        Assert.Equal(CInt(eEmailAttachFileType.CSV), CInt(db.GetDataTable("SELECT [NumField1] FROM [EmailLogLines]").Rows(0)(0)))
+        Assert.Equal({"orders@example.test", "sales@example.test"}, db.GetDataTable("SELECT [EmailAddress] FROM [EmailLogLineAddress] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class

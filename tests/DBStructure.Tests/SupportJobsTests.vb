@@ -21,6 +21,79 @@ Public Class SupportJobsTests
     End Sub
 
     <Fact>
+    Public Sub TheParameterListsAreReadByTheirEnumValues()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = TestDatabase.AddParam(typConnection, "CRM_STATUS", "OPEN", 0)
+        Dim lClosedID As Long = TestDatabase.AddParam(typConnection, "CRM_STATUS", "CLOSED", 1)
+        Dim lInvoiceRefID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lRescheduledID As Long = TestDatabase.AddParam(typConnection, "TASKPREVFOLLMONTH", "RESCHEDULED", eTaskPrevFollMonth.RunAsRescheduled)
+        Dim lMailTypeID As Long = TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice)
+        Dim lRunTypeID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+
+        Dim objCRM As New clsCRM_StatusVariables(typConnection)
+        Dim objDocRef As New clsDocumentReferenceType(typConnection)
+        Dim objTaskMonth As New clsTaskPrevFollMonthVar(typConnection)
+
+        Assert.Equal({lOpenID, lClosedID}, {objCRM.lStatusID_Open, objCRM.lStatusID_Closed})
+        Assert.Equal(lInvoiceRefID, objDocRef.lDebtorInvoice)
+        Assert.Equal("DINV", objDocRef.GetDocumentRefType(eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.Description, typConnection))
+        Assert.Equal(lRescheduledID, clsTaskPrevFollMonthVar.GetID(eTaskPrevFollMonth.RunAsRescheduled, typConnection))
+        Assert.Equal(eTaskPrevFollMonth.RunAsRescheduled, clsTaskPrevFollMonthVar.GetEnumValue(lRescheduledID, typConnection))
+        Assert.Equal("RESCHEDULED", clsTaskPrevFollMonthVar.GetData(lRescheduledID, ManageParameters.ReturnTypes.Description, typConnection))
+        Assert.Equal("INVOICE", clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.Invoice, typConnection, ManageParameters.ReturnTypes.Code))
+        Assert.Equal(EnumEmailAndExportType.Invoice, clsEmailAndExportTypeVar.GetEnumValue(lMailTypeID, typConnection))
+        Assert.Equal(CStr(lRunTypeID), clsEmailLogRunTypeVar.GetValue(EnumEmailLogRunType.Invoice, typConnection, ManageParameters.ReturnTypes.ID))
+        Assert.Equal("Debtor invoice", New clsBasDocumentTypeVar(typConnection).GetValue(eBasDocumentType.DebtorInvoice, ManageParameters.ReturnTypes.Description, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ATasksFrequencyIsDescribedInWordsAndCopiedWithItsOwnDays()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFrequency As New cls_TaskFrequency(typConnection) With {.ScheduleType = eTaskScheduleType.IntervalSeconds, .Seconds = 300, .ExcludeWeekends = DBConnector.YesNoType.Yes,
+                                                                      .ScheduleStartTime = #8:30:00 AM#, .ScheduleEndTime = #5:00:00 PM#}
+        typFrequency.TaskScheduleDayTime.Add(New cls_TaskScheduleDayTime With {.SchedDay = 1, .TimeFrom = "09:00"})
+
+        Dim typCopy As cls_TaskFrequency = CType(typFrequency.Clone(), cls_TaskFrequency)
+        typCopy.TaskScheduleDayTime(0).SchedDay = 15
+
+        Assert.Equal("Executes task every 300 seconds, except on Weekends. From 08:30 until 17:00." & vbCrLf, typFrequency.Describe(True))
+        Assert.Equal(1, typFrequency.TaskScheduleDayTime(0).SchedDay)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheAttachmentsOfSavedMailsAreExtractedToTheTargetFolder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sWork As String = Path.Combine(Path.GetTempPath(), "SupportJobsTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sWork, "in"))
+        Dim sCsv As String = "OrderNo,Qty" & vbCrLf & "CO-7,12" & vbCrLf
+        File.WriteAllText(Path.Combine(sWork, "in", "000000000001.eml"), String.Join(vbCrLf, {
+            "From: orders@acme.test", "Subject: Orders", "Content-Type: multipart/mixed; boundary=""XX""", "",
+            "--XX", "Content-Type: text/plain", "", "Today's orders are attached.", "",
+            "--XX", "Content-Type: text/csv; name=""orders.csv""", "Content-Transfer-Encoding: base64", "Content-Disposition: attachment; filename=""orders.csv""", "",
+            Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(sCsv)), "", "--XX--", ""}))
+
+        Assert.True(clsDTEmail.ExtractAttachment(typConnection, New cls_DT_Action With {.SourceDirectory = Path.Combine(sWork, "in"), .TargetDirectory = Path.Combine(sWork, "out")}))
+
+        Assert.Equal(sCsv, File.ReadAllText(Path.Combine(sWork, "out", "orders.csv")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sWork, True)
+    End Sub
+
+    <Fact>
+    Public Sub ADataTransferOffersTheActionsOfItsTransferType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lZipID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [DT_ActionType] WHERE [Code] = 'FILE_ZIP'").Rows(0)(0))
+
+        Dim tblEmail As DataTable = clsDT_ActionType.GetActionType(typConnection, EnumTransferType.Email)
+
+        Assert.Equal({"EMAIL_GETEMAIL", "EMAIL_SENDEMAIL", "EMAIL_EXTRACTATTACHMENT"}, tblEmail.Rows.Cast(Of DataRow).Select(Function(r) r("Display").ToString).ToArray)
+        Assert.Equal(EnumActionType.File_Zip, clsDT_ActionType.GetDT_ActionType(typConnection, lZipID).Enum)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ASupportNotesFollowUpsAreKeptAsItsHistoryWhenTheyChange()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
@@ -100,6 +173,43 @@ Public Class SupportJobsTests
         Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [Prospect_ML]").Rows.Count)
         typConnection.chlHandler.Language.CurrentLanguageID = 1
         Assert.Equal("Acme Pty Ltd", clsProspect.GetProspect(typProspect.ID, typConnection).ProspectName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADriversDocumentsAreReplacedWhenTheDriverIsSaved()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typDriver As New cls_TMS_Driver With {.EmployeeNo = "E042", .Name = "Sam Jones"}
+        typDriver.DriverDocuments.Add(New cls_TMS_DriverDocument With {.FileName = "E042_licence.pdf", .DisplayFileName = "Licence", .WhenAdded = #2026-06-01#})
+        typDriver.DriverDocuments.Add(New cls_TMS_DriverDocument With {.FileName = "E042_medical.pdf", .DisplayFileName = "Medical", .WhenAdded = #2026-06-02#})
+        Assert.True(clsDriver.InsertDriver(typDriver, typConnection))
+
+        typDriver.DriverDocuments.RemoveAt(0)
+        Assert.True(clsDriver.UpdateDriver(typDriver, typConnection))
+
+        Dim typRead As cls_TMS_DriverDocument = clsDriverDocument.GetTMS_DriverDocument(" WHERE [DriverID] = " & typDriver.ID, typConnection)
+        Assert.Equal("Medical", typRead.DisplayFileName)
+        Assert.Equal(typRead.ID, clsDriverDocument.GetTMS_DriverDocument(typRead.ID, typConnection).ID)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [TMS_DriverDocument]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APendingMailRunIsNumberedAndFoundByItsNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
+        Dim lRunTypeID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+        Dim lPendingID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim typHeader As New cls_EmailLogHeader With {.RunningTypeID = lRunTypeID, .StatusID = lPendingID, .EmailAndExportType = EnumEmailAndExportType.Invoice}
+        Assert.True(clsEmailLogHeader.InsertEmailLogHeaderForPending(typHeader, typConnection))
+        Dim lID As Long, sRunningNo As String = "EL0001"
+
+        Assert.True(New clsEmailLogHeader().GetDetails(lID, sRunningNo, "", "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+
+        Assert.Equal(typHeader.ID, lID)
+        Dim typRead As cls_EmailLogHeader = clsEmailLogHeader.GetEmailLogHeader(lID, typConnection)
+        Assert.Equal({lRunTypeID, lPendingID}, {typRead.RunningTypeID, typRead.StatusID})
+        Assert.Equal(CInt(EnumEmailAndExportType.Invoice), typRead.EmailAndExportType)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
