@@ -101,7 +101,7 @@ Partial Public Class clsSalesOrder
                 ' first connection that reaches this line.
                 If _typDefault Is Nothing Then _typDefault = New clsDefaultValueVar(typConnection, "SALES_ORDER")
 
-                If Val(_typDefault.GetValue("DESPATCH_AFTER_ACCEPT_QUOTE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Description)) Then
+                If Val(_typDefault.GetValue("DESPATCH_AFTER_ACCEPT_QUOTE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                     ' Answering Yes opens the new order and returns True. Answering No also leaves
                     ' the result True, because the quote was already accepted.
                     If typConnection.chlHandler.MLMsg_Handler("frmSalesOrder_52", MsgBoxStyle.Question + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then

@@ -197,7 +197,7 @@ Public Class PurchaseOrderDetailsTests
     ''' The purchase order classes keep the inventory and purchasing preferences and the cost update methods in
     ''' Shared fields, loaded once from the first database a process uses; each test has a database of its own.
     ''' </summary>
-    Private Shared Sub ForgetPreferencesOfEarlierDatabases()
+    Friend Shared Sub ForgetPreferencesOfEarlierDatabases()
         For Each typField As Reflection.FieldInfo In {GetType(clsPurchaseOrder).GetField("_typINVDefaults", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
                                                      GetType(clsPurchaseOrder).GetField("_typPODefaults", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
                                                      GetType(clsPurchaseOrderLine).GetField("_typProdPricingDefault", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static),
