@@ -154,4 +154,104 @@ Partial Public Class OrderJobsTests
         Assert.EndsWith(" clsMinSalesOrder_4: 4, ", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SupplierMovedToAnotherRankingPushesTheOthersDownAndRankingsInUseAreFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each lSupplierID As Long In {7, 8, 9}
+            Assert.True(clsSupplierProduct.InsertWMS_SupplierProduct(New cls_WMS_SupplierProduct With {.ProductID = 31, .SupplierID = lSupplierID, .UOMID = 4, .Ranking = CInt(lSupplierID - 6), .ProductCode = "S" & lSupplierID}, typConnection))
+        Next
+        Dim typThird As cls_WMS_SupplierProduct = clsSupplierProduct.GetWMS_SupplierProduct(9, 31, 4, typConnection)
+        Assert.Equal(3, clsSupplierProduct.GetBiggestRanking(31, 4, typConnection))
+        Assert.Equal(0, clsSupplierProduct.GetBiggestRanking(31, 5, typConnection))
+        ' Ranking 1 is held by another supplier; the third's own ranking is not a clash.
+        Assert.True(clsSupplierProduct.IsExistRanking(31, 1, 4, typThird.ID, typConnection))
+        Assert.False(clsSupplierProduct.IsExistRanking(31, 3, 4, typThird.ID, typConnection))
+
+        typThird.Ranking = 1
+        typThird._UpdateOtherRankings = True
+        Assert.True(clsSupplierProduct.UpdateWMS_SupplierProduct(typThird, typConnection))
+        Assert.Equal(9L, clsSupplierProduct.GetBestSupplier(31, 4, typConnection).SupplierID)
+        Assert.Equal({2, 3}, {7L, 8L}.Select(Function(l) clsSupplierProduct.GetWMS_SupplierProduct(l, 31, 4, typConnection).Ranking).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OrderOfATypeWithDefinedNonInventoryLinesSavesEveryLineAfterTheFirstAsNonInventory()
+        Dim lCartonID, lEnteredID As Long
+        Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
+        ' The order type's NumField2 names its non-inventory kind: 3, defined lines (all but the first).
+        Dim lDefinedLinesID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_NON_INVENTORY", "DEF", 3)
+        Dim lTypeID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField2]) VALUES ('SALES_ORDER_TYPE', 'IND', 'Indent', @KindID)", New Hashtable From {{"@KindID", lDefinedLinesID}})
+        Dim typOrder As cls_SalesOrder = SalesOrderTests.NewSalesOrder(lEnteredID, lCartonID, 5, 2, 1)
+        typOrder.OrderTypeID = lTypeID
+        Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+
+        Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrderDetail(typOrder.ID, typConnection)
+        Assert.Equal({DBConnector.YesNoType.No, DBConnector.YesNoType.Yes, DBConnector.YesNoType.Yes}, typRead.SalesOrderLines.OrderBy(Function(l) l.LineNumber).Select(Function(l) l.NonInventory).ToArray())
+        Assert.True(clsSalesOrderLine.IsNonInventoryOrderType(lTypeID, typConnection))
+        Assert.False(clsSalesOrderLine.IsNonInventoryOrderType(0, typConnection))
+        Assert.Equal(3, clsSalesOrderLine.GetLargestLineNo(typOrder.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SavedCostDetailsOfAnOrderAreCostedFromItsLinesAndTotalled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFreightID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST", "FRT", 0)
+        Dim lInsuranceID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST", "INS", 0)
+        Dim typOrder As New cls_PurchaseOrder With {.ID = 7, .SupplierID = 3}
+        ' Freight at 0.50 a unit and insurance at 4% of the products.
+        typOrder.PurchaseOrderCostDetails.Add(New cls_PurchaseOrderCostDetail With {.PurchaseCostID = lFreightID, .CostMethodENum = ePurchaseCostMethod.RatePerUnit, .Rate1 = 0.5})
+        typOrder.PurchaseOrderCostDetails.Add(New cls_PurchaseOrderCostDetail With {.PurchaseCostID = lInsuranceID, .CostMethodENum = ePurchaseCostMethod.PercentOnProductCost, .Rate1 = 4, .Rate1IsPercent = DBConnector.YesNoType.Yes})
+        Assert.True(clsPurchaseOrderCostDetail.InsertPurchaseOrderCostDetail_List(typOrder, typConnection))
+
+        ' 20 ordered for 100.00 and 12 received of another 60.00.
+        Dim typRead As New cls_PurchaseOrder With {.ID = 7, .SupplierID = 3,
+            .PurchaseOrderLines = {New cls_PurchaseOrderLine With {.QtyOrdered = 20, .LocalExtendedCost = 100}, New cls_PurchaseOrderLine With {.QtyOrdered = 15, .QtyReceived = 12, .LocalExtendedCost = 60}}}
+        Dim dtvCosts As DataView = Nothing
+        Assert.Equal("", clsPurchaseOrderCostDetail.RecalcCosts(typRead, dtvCosts, -1, typConnection))
+
+        Assert.Equal({16.0, 6.4}, typRead.PurchaseOrderCostDetails.OrderBy(Function(c) c.PurchaseCostID).Select(Function(c) c.CostResult).ToArray())
+        ' The grid's view shows each cost per unit.
+        Assert.Equal({0.5, 0.2}, dtvCosts.Table.Rows.Cast(Of DataRow).OrderBy(Function(r) CLng(r("PurchaseCostID"))).Select(Function(r) CDbl(r("_CostPerUnit"))).ToArray())
+        Assert.Equal(22.4D, clsPurchaseOrderCostDetail.Get_PO_Total(typRead, "cost_details_total", typConnection))
+        Assert.Equal(32D, clsPurchaseOrderCostDetail.Get_PO_Total(typRead, "QTY", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DeliveryAreaOfASuburbIsChangedAndOnceRetiredNoLongerFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typArea As New cls_PostCodeToDeliveryArea With {.Suburb = "Harbour", .PostCode = "2000", .PickupDeliveryAreaID = 5}
+        Assert.True(clsPostcodeToDeliveryArea.InsertPostCodeToDeliveryArea(typArea, typConnection))
+        typArea.PickupDeliveryAreaID = 6
+        Assert.True(clsPostcodeToDeliveryArea.UpdatePostCodeToDeliveryArea(typArea, typConnection))
+        Assert.Equal(6L, clsPostcodeToDeliveryArea.GetPostCodeToDeliveryArea_Customer("Harbour", "2000", 12, typConnection).PickupDeliveryAreaID)
+
+        Assert.True(clsPostcodeToDeliveryArea.Make_Inactive(typArea.ID, typConnection))
+        Assert.Equal(DBConnector.YesNoType.No, clsPostcodeToDeliveryArea.GetPostCodeToDeliveryArea(" WHERE [ID] = " & typArea.ID, typConnection).Active)
+        Assert.Equal(0L, clsPostcodeToDeliveryArea.GetPostCodeToDeliveryArea_Customer("Harbour", "2000", 12, typConnection).PickupDeliveryAreaID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CustomersOwnAreasOfASuburbAreReplacedByItsList()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typArea As New cls_PostCodeToDeliveryArea With {.Suburb = "Harbour", .PostCode = "2000", .PickupDeliveryAreaID = 5}
+        Assert.True(clsPostcodeToDeliveryArea.InsertPostCodeToDeliveryArea(typArea, typConnection))
+        typArea.lstPostCodeToDeliveryAreaCustomer.AddRange({New cls_PostCodeToDeliveryAreaCustomer With {.CustomerID = 12, .PickupDeliveryAreaID = 9}, New cls_PostCodeToDeliveryAreaCustomer With {.CustomerID = 13, .PickupDeliveryAreaID = 8}})
+        Assert.True(clsPostCodeToDeliveryAreaCustomer.UpdatePostCodeToDeliveryAreaCustomer_FromLst(typArea, typConnection, 0))
+
+        ' Customer 12 moves to area 7, customer 13 is dropped and customer 14 added.
+        Dim lCustomer12ID As Long = typArea.lstPostCodeToDeliveryAreaCustomer(0).ID
+        typArea.lstPostCodeToDeliveryAreaCustomer(0).PickupDeliveryAreaID = 7
+        typArea.lstPostCodeToDeliveryAreaCustomer(1) = New cls_PostCodeToDeliveryAreaCustomer With {.CustomerID = 14, .PickupDeliveryAreaID = 4}
+        Assert.True(clsPostCodeToDeliveryAreaCustomer.UpdatePostCodeToDeliveryAreaCustomer_FromLst(typArea, typConnection, 0))
+
+        Dim dtvCustomers As DataView = clsPostCodeToDeliveryAreaCustomer.GetPostCodeToDeliveryAreaCustomer_Dataview(" WHERE [PostCodeToDeliveryAreaID] = " & typArea.ID, typConnection)
+        Assert.Equal({"12:7", "14:4"}, dtvCustomers.Cast(Of DataRowView).Select(Function(r) r("CustomerID").ToString() & ":" & r("PickupDeliveryAreaID").ToString()).OrderBy(Function(x) x).ToArray())
+        Assert.Equal(7L, clsPostCodeToDeliveryAreaCustomer.GetPostCodeToDeliveryAreaCustomer(lCustomer12ID, typConnection).PickupDeliveryAreaID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
