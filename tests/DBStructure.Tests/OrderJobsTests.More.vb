@@ -254,4 +254,66 @@ Partial Public Class OrderJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CustomerOrderBulkSlipAssignedToAPickerIsUnassignedOnlyByThatPicker()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
+        Dim lAnnaID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')", Nothing)
+        Dim lBenID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ben', 'Ben')", Nothing)
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, lBenID)
+        Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .WarehouseID = 4}
+        Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection))
+        Dim typRead As cls_CustomerOrderBulkSlip = clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(typSlip.ID, typConnection)
+        typRead.AssignedToID = lAnnaID
+        Assert.True(clsCustomerOrderBulkSlip.UpdateCustomerOrderBulkSlip(typRead, typConnection))
+        Assert.Equal(lAnnaID, clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(typSlip.ID, typConnection).AssignedToID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' Ben can't take Anna's slip off her; the message names her.
+        Assert.False(clsCustomerOrderBulkSlip.UnAssignBulkPick(typSlip.ID, lBenID, typConnection))
+        Assert.EndsWith(" clsCustomerOrderBulkSlip_3: CB0001, anna", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(lAnnaID, clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(typSlip.ID, typConnection).AssignedToID)
+        Assert.True(clsCustomerOrderBulkSlip.UnAssignBulkPick(typSlip.ID, lAnnaID, typConnection))
+        Assert.Equal(0L, clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(typSlip.ID, typConnection).AssignedToID)
+    End Sub
+
+    <Fact>
+    Public Sub TillSettingsOfThisMachineFindItsTillAndOpenRegisterUntilTheRegisterIsClosed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTillID As Long = TillTests.AddTill(typConnection, "T3")
+        Dim typRegister As New cls_TillRegister With {.TillID = lTillID, .MachineName = Environment.MachineName, .RegisterDateTime = New Date(2026, 8, 3, 8, 0, 0), .UserID = 1, .Active = DBConnector.YesNoType.Yes}
+        Assert.True(clsTillRegister.InsertTillRegister(typRegister, typConnection))
+        Dim sSettings As String = "[TillID]=" & lTillID & vbCrLf & "[MachineName]=" & Environment.MachineName & vbCrLf
+        Dim lFoundTillID, lRegisterID As Long
+
+        clsTillRegister.GetSettings(sSettings, lFoundTillID, typConnection, lRegisterID)
+        Assert.Equal(lTillID, lFoundTillID)
+        Assert.Equal(typRegister.ID, lRegisterID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' Once the register is closed the till has none open, and settings of another machine are refused.
+        Dim typRead As cls_TillRegister = clsTillRegister.GetTillRegister(typRegister.ID, typConnection)
+        typRead.Active = DBConnector.YesNoType.No
+        Assert.True(clsTillRegister.UpdateTillRegister(typRead, typConnection))
+        lRegisterID = 0
+        clsTillRegister.GetSettings(sSettings, lFoundTillID, typConnection, lRegisterID)
+        Assert.Equal(0L, lFoundTillID)
+        Assert.EndsWith(" clsTillRegister_4", typConnection.chlHandler.GetMessageHistory())
+        clsTillRegister.GetSettings(sSettings.Replace(Environment.MachineName, "OTHER-PC"), lFoundTillID, typConnection)
+        Assert.EndsWith(" clsTillRegister_3", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRequestTypesAndLineStatusesAreFoundByNumberOrID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim Seeded = Function(sParam As String, sCode As String) CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Param] WHERE [Param] = @Param AND [Code] = @Code", New Hashtable From {{"@Param", sParam}, {"@Code", sCode}}).Tables(0).Rows(0)(0))
+        Dim lSundryID As Long = Seeded("PURCHASE_REQUEST_TYPE", "SUN")
+
+        Assert.Equal(CStr(lSundryID), clsPurchaseRequestVar.GetTypeValue(ePurchaseRequestType.SundryRequest, typConnection, ManageParameters.ReturnTypes.ID))
+        Assert.Equal("Sundry request", clsPurchaseRequestVar.GetTypeValue(ePurchaseRequestType.SundryRequest, typConnection))
+        Assert.Equal(ePurchaseRequestType.SundryRequest, clsPurchaseRequestVar.GetTypeEnumValue(lSundryID, typConnection))
+        Assert.Equal(ePurchaseRequestLineStatus.Cancelled, clsPurchaseRequestVar.GetLineStatusEnumValue(Seeded("PURCHASE_REQUEST_LINE_STATUS", "CAN"), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

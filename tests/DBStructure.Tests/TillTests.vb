@@ -2,7 +2,7 @@
 Public Class TillTests
 
     ''' <summary>An active till of warehouse 4; returns its ID.</summary>
-    Private Shared Function AddTill(ByVal typConnection As clsConnectionVars, ByVal sCode As String) As Long
+    Friend Shared Function AddTill(ByVal typConnection As clsConnectionVars, ByVal sCode As String) As Long
         Dim typTill As New cls_Till With {.Code = sCode, .Description = "Front counter", .WarehouseID = 4, .Active = DBConnector.YesNoType.Yes, .Created = New Date(2026, 8, 1)}
         Assert.True(clsTill.InsertTill(typTill, typConnection))
         Return typConnection.dbcConnector.Identity
