@@ -1,4 +1,4 @@
-''' <summary>More orders jobs of round 4: a quote accepted into a sales order, the totals of customer and stock orders, on the stand-in database.</summary>
+''' <summary>More orders jobs of round 4: a quote accepted into a sales order, customer and stock order totals, last-cost receipts, minimum sales orders, supplier rankings, non-inventory order types, purchase cost details, delivery areas, bulk slips, till settings and purchase request lookups, on the stand-in database.</summary>
 Partial Public Class OrderJobsTests
 
     <Fact>
@@ -313,6 +313,25 @@ Partial Public Class OrderJobsTests
         Assert.Equal("Sundry request", clsPurchaseRequestVar.GetTypeValue(ePurchaseRequestType.SundryRequest, typConnection))
         Assert.Equal(ePurchaseRequestType.SundryRequest, clsPurchaseRequestVar.GetTypeEnumValue(lSundryID, typConnection))
         Assert.Equal(ePurchaseRequestLineStatus.Cancelled, clsPurchaseRequestVar.GetLineStatusEnumValue(Seeded("PURCHASE_REQUEST_LINE_STATUS", "CAN"), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SalesBulkSlipWithNoOrderReadyToPickIsNotKept()
+        Dim lCartonID, lEnteredID As Long
+        Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
+        ' Only confirmed or part-picked orders are picked for a slip; this one is still entered.
+        Dim typOrder As cls_SalesOrder = SalesOrderTests.NewSalesOrder(lEnteredID, lCartonID, 5)
+        Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+        Dim lstOrders As New List(Of Long) From {typOrder.ID}
+        Dim typSlip As New cls_SalesOrderBulkSlip With {.DateCreated = New Date(2026, 8, 3), .WarehouseID = 4, .DateWanted = New Date(2026, 8, 4)}
+
+        Assert.False(New clsSalesOrderBulkSlip().PrintBulkPickSlip(lstOrders, False, typSlip, False, 0, typConnection))
+
+        Assert.Empty(lstOrders)
+        Assert.NotEqual(0L, typSlip.ID)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [SalesOrderBulkSlip]").Tables(0).Rows.Count)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
