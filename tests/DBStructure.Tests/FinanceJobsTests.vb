@@ -146,8 +146,7 @@ Partial Public Class FinanceJobsTests
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", eInvoiceRecordType.Invoice)
-        AddParam(typConnection, "PURCHASE_CREDIT_FIN_STATUS", "ENTERED", ePurchaseCreditFinStatus.Entered)
-        Dim lInvoicedID As Long = AddParam(typConnection, "PURCHASE_CREDIT_FIN_STATUS", "INVOICED", ePurchaseCreditFinStatus.Invoiced)
+        Dim lInvoicedID As Long = clsParamVar.GetClass(typConnection, "PURCHASE_CREDIT_FIN_STATUS", ManageParameters.ReturnTypes.Code, "INV").ID
         Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "PCR").ID
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores"}
         Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
