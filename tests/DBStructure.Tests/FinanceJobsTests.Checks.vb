@@ -1,4 +1,4 @@
-''' <summary>Finance, the checks and flags the screens call on their own: supplier invoices found as duplicates, approved, released and marked printed; supplier payments' numbers, cheques, flags and prepayments; customer receipts' prepayments and pro-forma deposits; on the stand-in database.</summary>
+''' <summary>Finance, the checks, look-ups and changes the screens call on their own: supplier invoices found as duplicates, approved, released and marked printed, their distribution lines changed; supplier payments' and customer receipts' numbers, cheques, flags, prepayments and pro-forma deposits; journals created, posted, imported and removed, their lines, bank journals; opening balances of a period; how debtors and creditors are sent documents; GL and BAS years renamed; on the stand-in database.</summary>
 Partial Public Class FinanceJobsTests
 
     ''' <summary>Saves a supplier invoice of the creditor under the given number and reference; returns its ID.</summary>
@@ -122,6 +122,183 @@ Partial Public Class FinanceJobsTests
         Assert.True(clsBankAccount.IsCreditorUsed(8, 0, typConnection))
         Assert.False(clsBankAccount.IsCreditorUsed(8, lCardID, typConnection))
         Assert.False(clsBankAccount.IsCreditorUsed(9, 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PreviewedJournalIsCreatedUnderTheNextNumberThenPostedWithItsReverseAndAnEmptyOneRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
+        AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
+        Dim lApprovedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "APPROVED", eJournalReviewProcessStatus.Approved)
+        Dim lPostedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
+        Dim lImportedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "IMPORTED", eJournalReviewProcessStatus.Imported)
+        Assert.True(clsJournalHeader.InsertFMS_JournalHeader(New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .Amount = 250, .JournalDate = #3/15/2026#}, typConnection))
+        Dim lJournalID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(clsJournalHeader.InsertFMS_JournalHeader(New cls_FMS_JournalHeader With {.JournalDescription = "Accrual reversed", .Amount = -250, .JournalDate = #4/1/2026#}, typConnection))
+        Dim lReverseID As Long = typConnection.dbcConnector.Identity()
+        Assert.Equal("F0001", clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).FolioNo)
+        Assert.True(clsJournalDetail.InsertFMS_JournalDetail(New cls_FMS_JournalDetail With {.JournalHeaderID = lJournalID, .JournalLineNo = 1, .GL_AccountID = 11, .Amount = 250}, typConnection))
+
+        Assert.True(clsJournalFunction.CreateJournal(lJournalID, typConnection))
+        Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection)
+        Assert.Equal("J0001", typJournal.JournalNo)
+        Assert.Equal("", typJournal.FolioNo)
+        Assert.Equal(lApprovedID, typJournal.ReviewProcessStatusID)
+        typJournal.JournalDescription = "Accrual, March"
+        Assert.True(clsJournalHeader.UpdateFMS_JournalHeader(typJournal, typConnection))
+        Assert.True(clsJournalFunction.SetJournalStatus(lJournalID, lPostedID, typConnection, lReverseID))
+        Assert.Equal(lPostedID, clsJournalHeader.GetFMS_JournalHeader(lReverseID, typConnection).ReviewProcessStatusID)
+        Assert.True(clsJournalFunction.UpdateJournalStatusToImported(lJournalID, typConnection))
+        typJournal = clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection)
+        Assert.Equal(lImportedID, typJournal.ReviewProcessStatusID)
+        Assert.Equal("Accrual, March", typJournal.JournalDescription)
+        ' Only the journal without lines is removed.
+        Assert.False(clsJournalHeader.Remove_IfEmptyJournal(lJournalID, typConnection))
+        Assert.True(clsJournalHeader.Remove_IfEmptyJournal(lReverseID, typConnection))
+        Assert.Equal(0L, clsJournalHeader.GetFMS_JournalHeader(lReverseID, typConnection).ID)
+        Assert.Equal(lJournalID, clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub JournalLinesAreSavedChangedAndReadByTheirJournal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lExpenseID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
+        Dim lAccruedID As Long = LedgerTests.AddGLAccount(typConnection, "2200")
+        Assert.True(clsJournalDetail.InsertFMS_JournalDetail(New cls_FMS_JournalDetail With {.JournalHeaderID = 5, .JournalLineNo = 1, .GL_AccountID = lExpenseID, .Amount = 200, .Description = "Expense"}, typConnection))
+        Dim lLineID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(clsJournalDetail.InsertFMS_JournalDetail(New cls_FMS_JournalDetail With {.JournalHeaderID = 5, .JournalLineNo = 2, .GL_AccountID = lAccruedID, .Amount = -200, .Description = "Accrued"}, typConnection))
+
+        Dim typLine As cls_FMS_JournalDetail = clsJournalDetail.GetFMS_JournalDetail(lLineID, typConnection)
+        Assert.Equal(lExpenseID, typLine.GL_AccountID)
+        typLine.Description = "Expense, March"
+        Assert.True(clsJournalDetail.UpdateFMS_JournalDetail(typLine, typConnection))
+        Dim typLines() As cls_FMS_JournalDetail = clsJournalDetail.GetJournalDetail(5, typConnection)
+        Assert.Equal({"Expense, March", "Accrued"}, typLines.Select(Function(l) l.Description).ToArray())
+        Assert.Equal(-200D, typLines(1).Amount)
+        Assert.Empty(clsJournalDetail.GetJournalDetail(6, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub JournalWithALineToABankAccountsGLAccountIsABankReconciliationJournal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lBankGLID As Long = LedgerTests.AddGLAccount(typConnection, "1000")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankAccount] ([Code], [Description], [GL_AccountID], [Active]) VALUES ('CHQ', 'Cheque account', @GL, 1)", New Hashtable From {{"@GL", lBankGLID}}))
+
+        Dim typToBank() As cls_FMS_JournalDetail = {New cls_FMS_JournalDetail With {.GL_AccountID = 61, .Amount = 50}, New cls_FMS_JournalDetail With {.GL_AccountID = lBankGLID, .Amount = -50}}
+        Dim typNotToBank() As cls_FMS_JournalDetail = {New cls_FMS_JournalDetail With {.GL_AccountID = 61, .Amount = 50}, New cls_FMS_JournalDetail With {.GL_AccountID = 22, .Amount = -50}}
+        Assert.Equal(DBConnector.YesNoType.Yes, clsJournalFunction.IsBankRec(typToBank, typConnection))
+        Assert.Equal(DBConnector.YesNoType.No, clsJournalFunction.IsBankRec(typNotToBank, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorAndCreditorOpenAPeriodAtTheYearsBalanceLessTheYearsMovementsFromThatPeriodOn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_GL_Year] ([Name], [StartDate], [EndDate]) VALUES ('2026', '2026-01-01', '2026-12-31')"))
+        Dim hshYear As New Hashtable From {{"@Year", dbc.Identity()}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_GL_Calendar] ([YearID], [GLPeriod], [PeriodStartDate], [PeriodEndDate]) VALUES (@Year, '202601', '2026-01-01', '2026-01-31'), (@Year, '202602', '2026-02-01', '2026-02-28'), (@Year, '202603', '2026-03-01', '2026-03-31')", hshYear))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ParentID]) VALUES ('D001', 'Acme Stores', 0)"))
+        Dim lDebtorID As Long = dbc.Identity()
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ParentID]) VALUES ('D002', 'Acme North', @Parent)", New Hashtable From {{"@Parent", lDebtorID}}))
+        Dim lChildID As Long = dbc.Identity()
+        ' The parent's year: 200, 300 and 100 in January to March, 1000 in all; the branch's: 20 in March, 50 in all.
+        Dim hshMovements As New Hashtable From {{"@Year", hshYear("@Year")}, {"@Debtor", lDebtorID}, {"@Child", lChildID}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_DebtorYearlyMovement] ([DebtorID], [GLYearID], [CurrentBalance]) VALUES (@Debtor, @Year, 1000), (@Child, @Year, 50)", hshMovements))
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_DebtorMonthlyMovement] ([DebtorID], [GLPeriodID], [MTDInvoices], [MTDReceipts]) SELECT @Debtor, [ID], 400, -200 FROM [FMS_GL_Calendar] WHERE [GLPeriod] = '202601' " &
+                                "UNION ALL SELECT @Debtor, [ID], 300, 0 FROM [FMS_GL_Calendar] WHERE [GLPeriod] = '202602' UNION ALL SELECT @Debtor, [ID], 100, 0 FROM [FMS_GL_Calendar] WHERE [GLPeriod] = '202603' " &
+                                "UNION ALL SELECT @Child, [ID], 20, 0 FROM [FMS_GL_Calendar] WHERE [GLPeriod] = '202603'", hshMovements))
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CreditorYearlyMovement] ([CreditorID], [GLYearID], [CurrentBalance]) VALUES (7, @Year, 500)", hshYear))
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CreditorMonthlyMovement] ([CreditorID], [GLPeriodID], [MTDInvoices], [MTDPayments]) SELECT 7, [ID], 150, -50 FROM [FMS_GL_Calendar] WHERE [GLPeriod] >= '202602'"))
+
+        Assert.Equal(600D, clsDebtorTransaction.GetOpeningBalance(lDebtorID, "202602", False, typConnection))
+        Assert.Equal(630D, clsDebtorTransaction.GetOpeningBalance(lDebtorID, "202602", True, typConnection))
+        Assert.Equal(300D, clsCreditorTransaction.GetOpeningBalance(7, "202602", typConnection))
+        Assert.Equal(400D, clsCreditorTransaction.GetOpeningBalance(7, "202603", typConnection))
+        Assert.Equal(0D, clsCreditorTransaction.GetOpeningBalance(8, "202602", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorAndCreditorAreSentEachKindOfDocumentByTheirOwnEmailType()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
+        Dim lStatementsID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "STATEMENTS", 2)
+        Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
+        Dim lAccountsID As Long = AddParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 1)
+        Dim lOrdersID As Long = AddParam(typConnection, "EMAIL_TYPE", "ORDERS", 2)
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}
+        typDebtor.DebtorCommsDetails = {New cls_DebtorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID, .EmailTypeID = lOrdersID}}
+        Dim typCreditor As New cls_Creditor With {.Code = "C010", .Name = "Fresh Produce"}
+        typCreditor.CreditorCommsDetails = {New cls_CreditorCommsDetails With {.ExportMailingTypeID = lStatementsID, .DeliveryMethodID = lEmailID, .EmailTypeID = lAccountsID}}
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
+        Assert.True(clsCreditor.InsertCreditor(typCreditor, typConnection))
+
+        Assert.True(clsDebtorCommsDetails.InsertDebtorCommsDetails(New cls_DebtorCommsDetails With {.DebtorID = typDebtor.ID, .ExportMailingTypeID = lStatementsID, .DeliveryMethodID = lEmailID, .EmailTypeID = lOrdersID}, typConnection))
+        Dim typStatements As cls_DebtorCommsDetails = clsDebtorCommsDetails.GetDebtorCommsDetailsForInvoice(" WHERE [DebtorID] = " & typDebtor.ID & " AND [ExportMailingTypeID] = " & lStatementsID, typConnection)
+        typStatements.EmailTypeID = lAccountsID
+        Assert.True(clsDebtorCommsDetails.UpdateDebtorCommsDetails(typStatements, typConnection))
+
+        Assert.Equal(lAccountsID, clsDebtor.GetDebtorEmailTypeID(typDebtor.ID, lStatementsID, typConnection))
+        Assert.Equal(lOrdersID, clsDebtor.GetDebtorEmailTypeID(typDebtor.ID, lInvoicesID, typConnection))
+        Assert.Equal({"INVOICES", "STATEMENTS"}, clsDebtorCommsDetails.GetDebtorCommsDetails_Grid(typDebtor.ID, typConnection).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("ExportMailingType").ToString()).OrderBy(Function(s) s).ToArray())
+        Assert.Equal(lAccountsID, clsCreditor.GetCreditorEmailTypeID(typCreditor.ID, lStatementsID, typConnection))
+        Assert.Equal(0L, clsCreditor.GetCreditorEmailTypeID(typCreditor.ID, lInvoicesID, typConnection))
+        Assert.Equal(lEmailID, clsCreditorCommsDetails.GetCreditorCommsDetailsForInvoice(" WHERE [CreditorID] = " & typCreditor.ID, typConnection).DeliveryMethodID)
+        Assert.Equal(1, clsCreditorCommsDetails.GetCreditorCommsDetails_Dataset(typCreditor.ID, typConnection).Tables(0).Rows.Count)
+        Assert.Equal("STATEMENTS", Assert.Single(clsCreditorCommsDetails.GetCreditorCommsDetails_Grid(typCreditor.ID, typConnection).Tables(0).Rows.Cast(Of DataRow))("ExportMailingType").ToString())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub GLAndBASYearsAreRenamedWithTheirPeriodsAndListed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lMarchID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim typMarch As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(lMarchID, typConnection)
+        Dim typYear As cls_FMS_GL_Year = clsGL_Year.GetFMS_GL_Year(typMarch.YearID, typConnection)
+        Dim typBASYear As cls_FMS_BAS_Year = TaxTests.AddBASQuarter(typConnection)
+
+        typYear.Name = "FY 2026"
+        Assert.True(clsGL_Year.UpdateFMS_GL_Year(typYear, typConnection))
+        typMarch.PeriodName = "March 2026"
+        Assert.True(clsGL_Calendar.UpdateFMS_GL_Calendar(typMarch, typConnection))
+        Dim typApril As New cls_FMS_GL_Calendar With {.YearID = typYear.ID, .GLPeriod = "202604", .PeriodStartDate = #4/1/2026#, .PeriodEndDate = #4/30/2026#, .PeriodName = "April", .PeriodShortName = "Apr"}
+        Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(typApril, typConnection))
+        typBASYear.Name = "BAS 2026"
+        typBASYear.BAS_Calendar(2).PeriodName = "March quarter end"
+        Assert.True(clsBAS_Calendar.UpdateCalendar(typBASYear, typConnection))
+
+        Assert.Equal("FY 2026", clsGL_Year.GetFMS_GL_Year(typYear.ID, typConnection).Name)
+        Assert.Equal({"March 2026", "April"}, clsGL_Calendar.GetFMS_GL_CalendarByYearID(typYear.ID, typConnection).OrderBy(Function(p) p.GLPeriod).Select(Function(p) p.PeriodName).ToArray())
+        Assert.Equal("April", Assert.Single(clsGL_Calendar.GetFMS_GL_Calendars(" WHERE [GLPeriod] > '202603'", typConnection)).PeriodName)
+        Assert.Equal(2, clsGL_Calendar.GetFMS_GL_Calendars("", typConnection).Count)
+        Assert.Equal("BAS 2026", clsBAS_Calendar.GetFinancialYear(typBASYear.ID, typConnection).Name)
+        Dim typBASMarch As cls_FMS_BAS_Calendar = clsBAS_Calendar.GetFMS_BAS_Calendar(typBASYear.BAS_Calendar(2).ID, typConnection)
+        Assert.Equal("March quarter end", typBASMarch.PeriodName)
+        Assert.Equal(#3/31/2026#, typBASMarch.PeriodEndDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SupplierInvoiceDistributionLineIsChangedAndTheCreditorGroupOfAnInvoiceOrJournalFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCreditorID As Long = AddPaymentHeader(typConnection, "Creditor", "[Code], [Name], [CreditorGroupID]", "'C001', 'Bolt Supplies', 3")
+        Dim lInvoiceID As Long = SavedSupplierInvoice(typConnection, lCreditorID, "CI0001", "SUP-881")
+        Dim lJournalID As Long = AddPaymentHeader(typConnection, "FMS_CreditorJournal", "[CreditorID]", lCreditorID.ToString())
+
+        Dim typLine As cls_FMS_CreditorInvoiceDist = Assert.Single(clsCreditorInvoiceDistribution.GetCreditorInvoiceDistributions(lInvoiceID, typConnection))
+        typLine.Amount = 90
+        typLine.Description = "Freight, net of discount"
+        Assert.True(clsCreditorInvoiceDistribution.UpdateFMS_CreditorInvoiceDist(typLine, typConnection))
+        Dim typRead As cls_FMS_CreditorInvoiceDist = Assert.Single(clsCreditorInvoiceDistribution.GetCreditorInvoiceDistributions(lInvoiceID, typConnection))
+        Assert.Equal(90.0, typRead.Amount)
+        Assert.Equal("Freight, net of discount", typRead.Description)
+        Assert.Equal(3L, clsCreditorInvoiceDistribution.GetCreditorGroup(lInvoiceID, typConnection))
+        Assert.Equal(0L, clsCreditorInvoiceDistribution.GetCreditorGroup(lInvoiceID + 1, typConnection))
+        Assert.Equal(3L, clsCreditorJournalDistribution.GetCreditorGroup(lJournalID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
