@@ -195,6 +195,7 @@ Public Class clsGMStockTransactionAdvice
 			' The cancel quantity always comes from the stored request, not from the caller.
 			typAdvice.TransactionQty = typRequest.TransactionQty
 			typAdvice.Comments = sComments
+			typAdvice.CancelSuccessFlag = If(bSuccess, DBConnector.YesNoType.Yes, DBConnector.YesNoType.No)
 			If bIsPickup Then
 				typAdvice.CancelType = eGMCancelType.Pickup
 			Else
