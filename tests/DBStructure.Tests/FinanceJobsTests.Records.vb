@@ -1,4 +1,4 @@
-''' <summary>Finance, records saved, changed and found one at a time through their classes' own calls: opening balance lines, GL mapping lines, payment adjustments, receipt lines, invoice finance lines, accounts, withholding tax forms; the outside warehouse's advices, orders and requests; on the stand-in database.</summary>
+''' <summary>Finance, records saved, changed and found one at a time through their classes' own calls: opening balance lines, GL mapping lines, payment adjustments, receipt lines, invoice finance lines, accounts, withholding tax forms, invoice runs and their invoices, debtor and creditor journals, cheques, pre-invoices; the outside warehouse's advices, orders and requests; on the stand-in database.</summary>
 Partial Public Class FinanceJobsTests
 
     <Fact>
@@ -190,6 +190,126 @@ Partial Public Class FinanceJobsTests
         Assert.Equal(lBalanceID, typRead.AccountTypeID)
         Assert.Equal(lBalanceID, clsAccount.GetAccountTypeID(lGLAccountID, typConnection))
         Assert.Equal(0L, clsAccount.GetAccountTypeID(lGLAccountID + 1, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceRunIsChangedItsTypeToldAndItsInvoicesListed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPurchaseCreditRunID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "PCR").ID
+        Assert.True(clsInvoiceRun.InsertFMS_InvoiceRun(New cls_FMS_InvoiceRun With {.RunNo = "RUN-3", .RunDate = #3/31/2026#, .FromDate = #3/1/2026#, .UpToDate = #3/30/2026#, .RunTypeID = lPurchaseCreditRunID}, typConnection))
+        Dim typRun As cls_FMS_InvoiceRun = clsInvoiceRun.GetFMS_InvoiceRun(" WHERE [RunNo] = 'RUN-3'", typConnection)
+        Assert.True(clsInvoiceHeader.InsertFMS_InvoiceHeader(New cls_FMS_InvoiceHeader With {.InvoiceNo = "INV0001", .InvoiceRunID = typRun.ID, .TotalAmount = 22}, typConnection))
+        Assert.True(clsInvoiceHeader.InsertFMS_InvoiceHeader(New cls_FMS_InvoiceHeader With {.InvoiceNo = "INV0002", .TotalAmount = 5}, typConnection))
+
+        typRun.UpToDate = #3/31/2026#
+        Assert.True(clsInvoiceRun.UpdateFMS_InvoiceRun(typRun, typConnection))
+        Dim typInvoice As cls_FMS_InvoiceHeader = Assert.Single(clsInvoiceHeader.GetFMS_InvoiceHeaderByInvoiceRun(typRun.ID, typConnection))
+        Assert.Equal("INV0001", typInvoice.InvoiceNo)
+        typInvoice.TotalAmount = 24
+        typInvoice.InvoiceRunID = typRun.ID
+        Assert.True(clsInvoiceHeader.UpdateFMS_InvoiceHeader(typInvoice, typConnection))
+
+        Assert.Equal(#3/31/2026#, clsInvoiceRun.GetFMS_InvoiceRun(typRun.ID, typConnection).UpToDate)
+        Assert.Equal(eInvoiceRunType.PurchaseCredit, clsInvoiceRun.GetInvoiceRunType(typRun.ID, typConnection))
+        Assert.Equal(24D, CDec(Assert.Single(clsInvoiceHeader.GetFMS_InvoiceHeaderByInvoiceRun(typRun.ID, typConnection)).TotalAmount))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub EnteredDebtorJournalIsChangedWithItsDistributionReplaced()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "DEBTOR_JOURNAL", "FMS_DebtorJournal", "JournalNo", "DJ")
+        Dim lDebtorID As Long = AddPaymentHeader(typConnection, "Debtor", "[DebtorNo], [DebtorName]", "'D001', 'Acme Stores'")
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
+        Dim typJournal As New cls_FMS_DebtorJournal With {.DebtorID = lDebtorID, .Amount = 15, .JournalDate = #3/18/2026#, .DueDate = #4/17/2026#, .StatusID = clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection), .ExchangeRate = 1}
+        typJournal.JournalDistributions = {New cls_FMS_DebtorJournalDist With {.GL_AccountID = lFeesID, .GL_LocationID = lLocationID, .Description = "Late fee", .Amount = -15}}
+        Assert.True(clsDebtorJournal.InsertFMS_DebtorJournal(typJournal, typConnection))
+
+        Dim typRead As cls_FMS_DebtorJournal = clsDebtorJournal.GetFMS_DebtorJournal(typJournal.ID, typConnection)
+        typRead.Amount = 20
+        typRead.JournalDistributions = {New cls_FMS_DebtorJournalDist With {.GL_AccountID = lFeesID, .GL_LocationID = lLocationID, .Description = "Late fee and interest", .Amount = -20}}
+        Assert.True(clsDebtorJournal.UpdateFMS_DebtorJournal(typRead, typConnection))
+
+        Dim typChanged As cls_FMS_DebtorJournal = clsDebtorJournal.GetFMS_DebtorJournal(typJournal.ID, typConnection)
+        Assert.Equal(20.0, typChanged.Amount)
+        Assert.Equal("DJ0001", typChanged.JournalNo)
+        Dim rowDistribution As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [Amount], [Description] FROM [FMS_DebtorJournalDist] WHERE [DebtorJournalID] = " & typJournal.ID).Rows)
+        Assert.Equal("Late fee and interest", rowDistribution("Description"))
+        Assert.Equal(-20D, CDec(rowDistribution("Amount")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub EnteredCreditorJournalIsChangedWithItsDistributionReplaced()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_JOURNAL", "FMS_CreditorJournal", "JournalNo", "CJ")
+        Dim lCreditorID As Long = AddPaymentHeader(typConnection, "Creditor", "[Code], [Name]", "'C001', 'Bolt Supplies'")
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim lFreightID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
+        Dim typJournal As New cls_FMS_CreditorJournal With {.CreditorID = lCreditorID, .Amount = -40, .JournalDate = #3/18/2026#, .DueDate = #4/17/2026#, .StatusID = clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection), .ExchangeRate = 1}
+        typJournal.JournalDistributions = {New cls_FMS_CreditorJournalDist With {.GL_AccountID = lFreightID, .GL_LocationID = lLocationID, .Description = "Short delivery", .Amount = -40}}
+        Assert.True(clsCreditorJournal.InsertFMS_CreditorJournal(typJournal, typConnection))
+
+        Dim typRead As cls_FMS_CreditorJournal = clsCreditorJournal.GetFMS_CreditorJournal(typJournal.ID, typConnection)
+        typRead.Amount = -45
+        typRead.JournalDistributions = {New cls_FMS_CreditorJournalDist With {.GL_AccountID = lFreightID, .GL_LocationID = lLocationID, .Description = "Short delivery and freight", .Amount = -45}}
+        Assert.True(clsCreditorJournal.UpdateFMS_CreditorJournal(typRead, typConnection))
+
+        Assert.Equal(-45.0, clsCreditorJournal.GetFMS_CreditorJournal(typJournal.ID, typConnection).Amount)
+        Dim drvDistribution As DataRowView = Assert.Single(clsCreditorJournalDistribution.GetGLDistributions(typJournal.ID, False, typConnection).Cast(Of DataRowView)())
+        Assert.Equal(-45D, CDec(drvDistribution("Amount")))
+        Assert.Equal("Short delivery and freight", drvDistribution("Description").ToString())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ChequeIsChangedAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lAvailableID As Long = AddParam(typConnection, "CHEQUE_STATUS", "AVAILABLE", 1)
+        Dim lVoidID As Long = AddParam(typConnection, "CHEQUE_STATUS", "VOID", 4)
+        Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
+        Assert.True(clsCheque.InsertCheque(New cls_ChequeRegister With {.ChequeNo = "000100", .BankAccountID = typAccount.ID, .StatusID = lAvailableID}, typConnection))
+        Dim typCheque As cls_ChequeRegister = clsCheque.GetCheque(" WHERE [ChequeNo] = '000100'", typConnection)
+
+        typCheque.StatusID = lVoidID
+        typCheque.Amount = 0
+        typCheque.ChequeDate = #3/20/2026#
+        Assert.True(clsCheque.UpdateCheque(typCheque, typConnection))
+
+        Dim typRead As cls_ChequeRegister = clsCheque.GetCheque(typCheque.ID, typConnection)
+        Assert.Equal(lVoidID, typRead.StatusID)
+        Assert.Equal(#3/20/2026#, typRead.ChequeDate)
+        Assert.Equal(typAccount.ID, typRead.BankAccountID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PreInvoiceHeaderLineAndSublineAreChangedAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsPreInvoiceHeader.InsertFMS_PreInvoiceHeader(New cls_FMS_PreInvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/31/2026#, .Notes = "March storage"}, typConnection))
+        Dim lPreInvoiceID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_PreInvoiceHeader]").Rows(0)(0))
+        Assert.True(clsPreInvoiceLines.InsertFMS_PreInvoiceLines(New cls_FMS_PreInvoiceLines With {.PreInvoiceHeaderID = lPreInvoiceID, .LineID = 1, .Qty = 1, .Amount = 110, .TextField1 = "SC0001"}, typConnection))
+        Dim typLine As cls_FMS_PreInvoiceLines = Assert.Single(clsPreInvoiceLines.GetPreInvoiceLines(lPreInvoiceID, typConnection))
+        Assert.True(clsPreInvoiceSubline.InsertFMS_PreInvoiceSublines(New cls_FMS_PreInvoiceSublines With {.PreInvoiceLineID = typLine.ID, .LineID = 1, .TextField1 = "Storage", .NumField1 = 100}, typConnection))
+
+        Dim typHeader As cls_FMS_PreInvoiceHeader = clsPreInvoiceHeader.GetFMS_PreInvoiceHeader(lPreInvoiceID, typConnection)
+        typHeader.Notes = "March storage and handling"
+        Assert.True(clsPreInvoiceHeader.UpdateFMS_PreInvoiceHeader(typHeader, typConnection))
+        typLine.Amount = 120
+        Assert.True(clsPreInvoiceLines.UpdateFMS_PreInvoiceLines(typLine, typConnection))
+        Dim typSubline As cls_FMS_PreInvoiceSublines = Assert.Single(clsPreInvoiceSubline.GetPreInvoiceSubLines(typLine.ID, typConnection))
+        typSubline.NumField1 = 110
+        Assert.True(clsPreInvoiceSubline.UpdateFMS_PreInvoiceSublines(typSubline, typConnection))
+
+        Assert.Equal("March storage and handling", clsPreInvoiceHeader.GetFMS_PreInvoiceHeader(lPreInvoiceID, typConnection).Notes)
+        Dim typLineRead As cls_FMS_PreInvoiceLines = clsPreInvoiceLines.GetFMS_PreInvoiceLines(typLine.ID, typConnection)
+        Assert.Equal(120.0, typLineRead.Amount)
+        Assert.Equal("SC0001", typLineRead.TextField1)
+        Dim typSublineRead As cls_FMS_PreInvoiceSublines = clsPreInvoiceSubline.GetFMS_PreInvoiceSublines(typSubline.ID, typConnection)
+        Assert.Equal(110.0, CDbl(typSublineRead.NumField1))
+        Assert.Equal("Storage", typSublineRead.TextField1)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
