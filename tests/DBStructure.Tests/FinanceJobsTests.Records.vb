@@ -1,4 +1,4 @@
-''' <summary>Finance, records saved, changed and found one at a time through their classes' own calls: opening balance lines, GL mapping lines, payment adjustments, receipt lines, invoice finance lines, accounts, withholding tax forms, invoice runs and their invoices, debtor and creditor journals, cheques, pre-invoices; the outside warehouse's advices, orders and requests; on the stand-in database.</summary>
+''' <summary>Finance, records saved, changed and found one at a time through their classes' own calls: opening balance lines, GL mapping lines, payment adjustments, receipt lines, invoice finance lines, accounts, withholding tax forms, invoice runs and their invoices, debtor and creditor journals, cheques, pre-invoices, bank deposits, invoice replacements; the outside warehouse's advices, orders and requests; on the stand-in database.</summary>
 Partial Public Class FinanceJobsTests
 
     <Fact>
@@ -310,6 +310,43 @@ Partial Public Class FinanceJobsTests
         Dim typSublineRead As cls_FMS_PreInvoiceSublines = clsPreInvoiceSubline.GetFMS_PreInvoiceSublines(typSubline.ID, typConnection)
         Assert.Equal(110.0, CDbl(typSublineRead.NumField1))
         Assert.Equal("Storage", typSublineRead.TextField1)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BankDepositIsChangedAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
+        Dim typDeposit As New cls_FMS_BankDeposit With {.BankAccountID = 5, .UserID = 1, .ReceiptDate = #3/21/2026#, ._CashReceiptIDs = New Long() {}}
+        Assert.True(clsBankDeposit.InsertFMS_BankDeposit(typDeposit, typConnection))
+
+        Dim typRead As cls_FMS_BankDeposit = clsBankDeposit.GetFMS_BankDeposit(typDeposit.ID, typConnection)
+        typRead.ReceiptDate = #3/22/2026#
+        typRead.IsReconciled = DBConnector.YesNoType.Yes
+        Assert.True(clsBankDeposit.UpdateFMS_BankDeposit(typRead, typConnection))
+        Dim typChanged As cls_FMS_BankDeposit = clsBankDeposit.GetFMS_BankDeposit(typDeposit.ID, typConnection)
+        Assert.Equal(#3/22/2026#, typChanged.ReceiptDate)
+        Assert.Equal(DBConnector.YesNoType.Yes, typChanged.IsReconciled)
+        Assert.Equal("DEP0001", typChanged.DepositNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReplacementOfAnInvoiceIsGivenAnotherReason()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPriceID As Long = AddParam(typConnection, "REPLACEMENT_REASON", "PRICE", 1)
+        Dim lAddressID As Long = AddParam(typConnection, "REPLACEMENT_REASON", "ADDRESS", 2)
+        Dim typDetail As New cls_FMS_ReplacementDetail With {.InvoiceID = 5, .OrigInvoiceID = 4, .ReasonID = lPriceID}
+        Assert.True(clsFMS_ReplacementDetail.InsertFMS_ReplacementDetail(typDetail, typConnection))
+
+        Dim typRead As cls_FMS_ReplacementDetail = clsFMS_ReplacementDetail.GetFMS_ReplacementDetail(typDetail.ID, typConnection)
+        typRead.ReasonID = lAddressID
+        typRead.OrigUpdated = DBConnector.YesNoType.Yes
+        Assert.True(clsFMS_ReplacementDetail.UpdateFMS_ReplacementDetail(typRead, typConnection))
+        Dim typChanged As cls_FMS_ReplacementDetail = clsFMS_ReplacementDetail.GetFMS_ReplacementDetail(typDetail.ID, typConnection)
+        Assert.Equal(lAddressID, typChanged.ReasonID)
+        Assert.Equal(DBConnector.YesNoType.Yes, typChanged.OrigUpdated)
+        Assert.Equal(4L, typChanged.OrigInvoiceID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
