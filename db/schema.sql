@@ -8638,6 +8638,15 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUE
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_STATUS', 'PCN', 'Pickup cancelled', 8, '8')
 GO
+-- The stock order financial statuses (Value holds eStockOrderFinStatus; NumField1 the code clsWMS_Variables reads).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_FIN_STATUS', 'ENT', 'Entered', 1, '1')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_FIN_STATUS', 'PRI', 'Priced', 2, '2')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_FIN_STATUS', 'PRO', 'Processed', 3, '3')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_FIN_STATUS', 'CAN', 'Cancelled', 4, '4')
+GO
 -- The package number statuses (NumField1 holds ePackageNumberStatus). Package numbers store the status row's ID,
 -- and their callers read it from the row's TextField1 or Code, which hold that ID.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PACKAGE_NUMBER_STATUS', 'Available', 'Available', 1)

@@ -1245,7 +1245,7 @@ ExitUpdate:
             ' For today's date no join is added, and the current balances are returned as they
             ' stand.
             If dteStockDate.Date <> Today Then
-                sSQL &= " - SUM(Trans.TotalQty) "
+                sSQL &= " - ISNULL(SUM(Trans.TotalQty), 0) "
             End If
             sSQL &= "AS SOHQty "
             sSQL &= ", WMS_ProdWH.ProductID AS ProductID"
@@ -1302,7 +1302,7 @@ ExitUpdate:
             sSQL = ""
             sSQL = "SELECT SUM(WMS_ProdWH.SOHQty) + SUM(WMS_ProdWH.WIPQty) "
             If dteStockDate.Date <> Today Then
-                sSQL &= " - SUM(Trans.TotalQty) "
+                sSQL &= " - ISNULL(SUM(Trans.TotalQty), 0) "
             End If
             sSQL &= "AS SOHQty "
             sSQL &= ", WMS_ProdWH.ProductID AS ProductID"

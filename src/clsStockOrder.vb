@@ -2100,7 +2100,7 @@ Public Class clsStockOrder
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
             typStockOrder = Populate_StockOrderList(dsDataset, typConnection)(0)
 
-            If typStockOrder.StatusID = clsStockOrderStatusVar.GetValue(StockOrderStatus.Entered, typConnection) Then
+            If typStockOrder.StatusID = clsStockOrderStatusVar.GetValue(StockOrderStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID) Then
                 'Must be a receipt already
                 typConnection.chlHandler.MLMsg_Handler("CancelStockOrder_4", MsgBoxStyle.Exclamation)
                 Return False
@@ -2120,7 +2120,7 @@ Public Class clsStockOrder
             ' count as later. Every row with this OrderNo must hold a numeric BackOrderNo,
             ' otherwise the query fails and the revert stops with an error.
             sSQLstring &= " AND CAST(BackOrderNo AS Int) > " & Val(typStockOrder.BackOrderNo)
-            sSQLstring &= " AND StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Cancelled, typConnection)
+            sSQLstring &= " AND StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID)
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
@@ -2154,7 +2154,7 @@ Public Class clsStockOrder
             End If
 
             sSQLstring = " UPDATE StockOrder "
-            sSQLstring &= " SET StatusID = " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Entered, typConnection)
+            sSQLstring &= " SET StatusID = " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
             sSQLstring &= ", ReceiptDate = NULL "
             sSQLstring &= ", LastUpdated = GetDate() "
             sSQLstring &= ", LastUserID = " & typConnection.chlHandler.UserID
@@ -2390,7 +2390,7 @@ Public Class clsStockOrder
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
             typStockOrder = Populate_StockOrderList(dsDataset, typConnection)(0)
 
-            If typStockOrder.StatusID = clsStockOrderStatusVar.GetValue(StockOrderStatus.Entered, typConnection) Then
+            If typStockOrder.StatusID = clsStockOrderStatusVar.GetValue(StockOrderStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID) Then
                 'Must be a receipt already
                 typConnection.chlHandler.MLMsg_Handler("CancelStockOrder_4", MsgBoxStyle.Exclamation)
                 Return False
@@ -2407,7 +2407,7 @@ Public Class clsStockOrder
 
             sSQLstring = "SELECT TOP 1 ID FROM StockOrder WHERE OrderNo = " & typConnection.dbcConnector.Str2SQL(typStockOrder.OrderNo)
             sSQLstring &= " AND CAST(BackOrderNo AS Int) > " & Val(typStockOrder.BackOrderNo)
-            sSQLstring &= " AND StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Cancelled, typConnection)
+            sSQLstring &= " AND StatusID <> " & clsStockOrderStatusVar.GetValue(StockOrderStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID)
             dsDataset = typConnection.dbcConnector.GetDataSet(sSQLstring)
 
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dsDataset)
@@ -2428,7 +2428,7 @@ Public Class clsStockOrder
             If typConnection.dbcConnector.BeginTransaction = False Then Return False
 
             sSQLstring = " UPDATE StockOrder "
-            sSQLstring &= " SET StatusID = " & clsStockOrderStatusVar.GetValue(StockOrderStatus.PartReceived, typConnection)
+            sSQLstring &= " SET StatusID = " & clsStockOrderStatusVar.GetValue(StockOrderStatus.PartReceived, typConnection, ManageParameters.ReturnTypes.ID)
             sSQLstring &= ", ReceiptDate = NULL "
             sSQLstring &= ", LastUpdated = GetDate() "
             sSQLstring &= ", AssignedToID = 0 "

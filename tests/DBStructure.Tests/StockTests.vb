@@ -172,9 +172,7 @@ Public Class StockTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lFinStatus(4) As Long
         For nStatus As Integer = 1 To 4
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_FIN_STATUS', @Code, @Code, @Num, @Value)",
-                                                           New Hashtable From {{"@Code", "F" & nStatus}, {"@Num", nStatus}, {"@Value", CStr(nStatus)}}))
-            lFinStatus(nStatus) = typConnection.dbcConnector.Identity
+            lFinStatus(nStatus) = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", nStatus)
         Next
         TestDatabase.AddAutoNumber(typConnection, "WMS_CONSOL_CHARGE", "WMS_ConsolCharge", "ChargeNo", "CH")
         Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
