@@ -8647,6 +8647,11 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUE
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_ORDER_FIN_STATUS', 'CAN', 'Cancelled', 4, '4')
 GO
+-- The stock movement statuses (NumField1 and Value hold the code; 2 is StockMovementStatus.Transferred).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_MOVEMENT_STATUS', 'PEN', 'Pending', 1, '1')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCK_MOVEMENT_STATUS', 'TRF', 'Transferred', 2, '2')
+GO
 -- The package number statuses (NumField1 holds ePackageNumberStatus). Package numbers store the status row's ID,
 -- and their callers read it from the row's TextField1 or Code, which hold that ID.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PACKAGE_NUMBER_STATUS', 'Available', 'Available', 1)

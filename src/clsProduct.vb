@@ -2807,7 +2807,7 @@ Public Class clsProduct
                 End Select
             End If
 
-            Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", lIntervalUOM, ManageParameters.ReturnTypes.ID, False)
+            Select Case clsParamVar.GetEnum(typConnection, "INTERVAL", lIntervalUOM, ManageParameters.ReturnTypes.NumField1, False)
                 Case EnumIntervalType.DAY
                     dteUseByDate = dteMfgDate.AddDays(lNoOfIntervals)
                 Case EnumIntervalType.MONTH

@@ -116,4 +116,96 @@ Public Class WarehouseMoreJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductsStockUnitWeighsWhatItsUnitRowSaysAndPalletUnitsAreKnownByTypeOrFlag()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTypeIDs(1) As Long, lUnitIDs(2) As Long
+        With typConnection.dbcConnector
+            For nType As Integer = 0 To 1
+                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('UOM_TYPE', @Code, @Code, @Num)", New Hashtable From {{"@Code", {"PALLET", "KG"}(nType)}, {"@Num", {eUOMType.Pallet, eUOMType.Kilogram}(nType)}}))
+                lTypeIDs(nType) = .Identity
+            Next
+            For nUnit As Integer = 0 To 2
+                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [FlagField1]) VALUES ('UNIT_OF_MEASURE', @Code, @Code, @Type, @Flag)", New Hashtable From {{"@Code", {"PAL", "KG", "CAGE"}(nUnit)}, {"@Type", {lTypeIDs(0), lTypeIDs(1), 0}(nUnit)}, {"@Flag", {0, 0, 1}(nUnit)}}))
+                lUnitIDs(nUnit) = .Identity
+            Next
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES ('FLOUR', 'Flour', @UOMID)", New Hashtable From {{"@UOMID", lUnitIDs(1)}}))
+            Dim lProductID As Long = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty], [Weight]) VALUES (@ProductID, @UOMID, 1, 2.5)", New Hashtable From {{"@ProductID", lProductID}, {"@UOMID", lUnitIDs(1)}}))
+
+            Assert.Equal(2.5D, clsUnitOfMeasure.GetStockOnHandWeight(lProductID, typConnection))
+        End With
+        Assert.Equal(lUnitIDs(1), clsUnitOfMeasure.GetKGParamUOMID(typConnection))
+        Assert.True(clsUnitOfMeasure.IsPallet(lUnitIDs(0), typConnection))
+        Assert.False(clsUnitOfMeasure.IsPallet(lUnitIDs(1), typConnection))
+        Assert.True(clsUnitOfMeasure.IsPallet(lUnitIDs(2), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsUseByDateIsItsShelfLifeAfterTheMakingDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INTERVAL', 'WEEK', 'Weeks', @Num)", New Hashtable From {{"@Num", EnumIntervalType.Week}}))
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [ShelfLifeInterval], [ShelfLifeIntervalID], [ProductGroupID]) VALUES ('MILK', 'Milk', 3, @IntervalID, 12)", New Hashtable From {{"@IntervalID", .Identity}}))
+            lProductID = .Identity
+        End With
+
+        Assert.Equal(New Date(2024, 3, 22), clsProduct.GetUseByDate(lProductID, New Date(2024, 3, 1), typConnection))
+        Assert.Equal(12L, clsProduct.GetProductGroupID(lProductID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ACancelledPendingMovementIsRemovedAndFreesItsReservation()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim lBatchBinID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0))
+        Dim typLine As New cls_StockMovementLine With {.ProductID = lIDs(3), .UOMID = lIDs(4), .TransferQty = 4}
+        typLine.BatchDetailLines.Add(New cls_StockMovementBatchDetail With {.TransferQty = 4, ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2), .FromProdWHBatchBinID = lBatchBinID})
+        Dim typMovement As New cls_StockMovement With {.FromWarehouseID = lIDs(0), .ToWarehouseID = lIDs(0), .StockMovementDate = Today, .StockMovementLines = {typLine},
+            .StatusID = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)}
+        Assert.True(clsStockMovement.InsertStockMovement(typMovement, True, False, typConnection))
+        Assert.Equal(4D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+
+        clsStockMovement.CancelStockMovement(typMovement.ID, typConnection)
+
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockMovement]").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABarcodeLayoutEditedIsReadBackAndItsCodeIsTakenByItAlone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLayout As New cls_BarCodeRead With {.Code = "SUPPLIER93", .Description = "Supplier 93", .MinLength = 9, .MaxLength = 9,
+            .MapConstants = "93       ", .MapFields = "  PPPPBBB", .CharForProduct = "P", .CharForBatchLot = "B"}
+        Assert.True(clsBarCodeRead.InsertBarCodeRead(typLayout, typConnection))
+        typLayout = clsBarCodeRead.GetBarCodeRead(" WHERE [Code] = 'SUPPLIER93'", typConnection)
+        typLayout.Description = "Supplier 93 cartons"
+
+        Assert.True(clsBarCodeRead.UpdateBarCodeRead(typLayout, typConnection))
+
+        Assert.Equal("Supplier 93 cartons", clsBarCodeRead.GetBarCodeRead(typLayout.ID, typConnection).Description)
+        Assert.True(clsBarCodeRead.IsExist_BarCodeRead("SUPPLIER93", typConnection))
+        Assert.False(clsBarCodeRead.IsExist_BarCodeRead("SUPPLIER93", typConnection, typLayout.ID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnUnmatchedBarcodeIsFoundByItsCodeEditedAndListed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsUnmatchedBarcodes.InsertUnmatchedBarcodes(New cls_UnmatchedBarcodes With {.Barcode = "0099887766", .BarcodeScanLogID = 4, .ScanWhen = New Date(2024, 5, 1)}, typConnection))
+        Dim typRead As cls_UnmatchedBarcodes = clsUnmatchedBarcodes.GetUnmatchedBarcodes(" WHERE [Barcode] = '0099887766'", typConnection)
+        typRead.BarcodeScanLogID = 5
+
+        Assert.True(clsUnmatchedBarcodes.UpdateUnmatchedBarcodes(typRead, typConnection))
+
+        Assert.True(clsUnmatchedBarcodes.IsExist_UnmatchedBarcodes("0099887766", typConnection))
+        Assert.False(clsUnmatchedBarcodes.IsExist_UnmatchedBarcodes("0099887766", typConnection, typRead.ID))
+        Assert.Equal(5L, clsUnmatchedBarcodes.GetUnmatchedBarcodesList("WHERE [Barcode] IN ('0099887766')", typConnection).Single().BarcodeScanLogID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -60,8 +60,7 @@ Public Class WarehouseStockJobsTests
     Public Sub ABatchDetailScannedOntoAPendingMovementGetsALineAndReservesItsStock()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
-        Dim lPendingID As Long = TestDatabase.AddParam(typConnection, "STOCK_MOVEMENT_STATUS", "PEN", 1)
-        TestDatabase.AddParam(typConnection, "STOCK_MOVEMENT_STATUS", "TRF", StockMovementStatus.Transferred)
+        Dim lPendingID As Long = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
         Dim lMovementID, lBatchBinID As Long
         With typConnection.dbcConnector
             lBatchBinID = CLng(.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0))
