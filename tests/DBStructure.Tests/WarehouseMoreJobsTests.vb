@@ -51,6 +51,7 @@ Public Class WarehouseMoreJobsTests
         End With
         Assert.True(clsStockOrder.UpdateStockOrder(typReceipt, False, typConnection))
         Assert.Equal(16D, clsStockAdjustment.GetProductSOHQty(0, lIDs(3), lIDs(0), typConnection))
+        Assert.Equal(lIDs(2), clsStockOrder.GetOrderBinLocationID(lOrderID, typConnection))
 
         Assert.True(clsStockOrder.RevertStockOrder(lOrderID, typConnection))
 
@@ -206,6 +207,123 @@ Public Class WarehouseMoreJobsTests
         Assert.False(clsUnmatchedBarcodes.IsExist_UnmatchedBarcodes("0099887766", typConnection, typRead.ID))
         Assert.Equal(5L, clsUnmatchedBarcodes.GetUnmatchedBarcodesList("WHERE [Barcode] IN ('0099887766')", typConnection).Single().BarcodeScanLogID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AWarehouseIsFoundByItsDebtorAndServerAndNamesItsReceiptCrossDockAndDropShipBins()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_Warehouse] SET [DebtorID] = 41, [LocalServerMachineName] = 'DEPOT-PC', [ReceiptLocationID] = @BinA, [CrossDockBinLocationID] = @BinB, [DropShipLocationID] = @BinA WHERE [ID] = @ID",
+                                                       New Hashtable From {{"@BinA", lIDs(1)}, {"@BinB", lIDs(2)}, {"@ID", lIDs(0)}}))
+
+        Assert.Equal(lIDs(0), clsWarehouse.GetWarehouseByDebtorID(41, typConnection).ID)
+        Assert.Equal("WH4", clsWarehouse.GetWarehouseForMachineName(typConnection, "DEPOT-PC").Code)
+        Assert.Equal("A-01", clsWarehouse.GetWarehouseReceiptBin(lIDs(0), typConnection).Code)
+        Assert.Equal("B-01", clsWarehouse.GetWarehouseCrossDockBin(lIDs(0), typConnection).Code)
+        Assert.Equal("A-01", clsWarehouse.GetWarehouseDropShipBin(lIDs(0), typConnection).Code)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABinsRackPositionIsTakenUntilTheBinIsMadeInactive()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_BinLocation] SET [Aisle] = 3, [Bay] = 7, [Height] = 2 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(1)}}))
+
+        Assert.True(clsBinLocation.IsExist_BinPosition(3, 7, 2, lIDs(0), 0, typConnection))
+        Assert.False(clsBinLocation.IsExist_BinPosition(3, 7, 2, lIDs(0), lIDs(1), typConnection))
+        Assert.False(clsBinLocation.IsExist_BinPosition(3, 7, 1, lIDs(0), 0, typConnection))
+        Assert.True(clsBinLocation.MakeBinLocation_Inactive(lIDs(1), typConnection))
+
+        Assert.False(clsBinLocation.IsExist_BinPosition(3, 7, 2, lIDs(0), 0, typConnection))
+        Assert.Equal({"B-01"}, clsBinLocation.GetWMS_BinLocations(" WHERE [WarehouseID] = " & lIDs(0) & " AND [Active] = 1", typConnection).Select(Function(typBin) typBin.Code).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BinsTakeTheirPickSequenceFromTheirAisleAndBay()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_BinLocation] SET [Aisle] = 1, [Bay] = [ID] WHERE [WarehouseID] = @ID", New Hashtable From {{"@ID", lIDs(0)}}))
+        Dim tblLines As New DataTable
+        tblLines.Columns.Add("Aisle", GetType(Integer))
+        tblLines.Columns.Add("Bay", GetType(Integer))
+        tblLines.Columns.Add("PickSequenceNo", GetType(Integer))
+        tblLines.Rows.Add(1, CInt(lIDs(1)), 20)
+        tblLines.Rows.Add(1, CInt(lIDs(2)), 10)
+
+        Assert.True(clsBinLocation.UpdateSequenceNumbers(lIDs(0), New DataView(tblLines), typConnection))
+
+        Assert.Equal(20, clsBinLocation.GetWMS_BinLocation(lIDs(1), typConnection).PickSequenceNo)
+        Assert.Equal(10, clsBinLocation.GetWMS_BinLocation(lIDs(2), typConnection).PickSequenceNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnEnteredOrderIsReleasedForReceiptAndCannotBeHeldBackOnceAssigned()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim lOrderID As Long = OrderSix(typConnection, lIDs)
+
+        Assert.True(clsStockOrder.AlterReleaseForReceiptFlag(New List(Of Long) From {lOrderID}, True, typConnection, New Date(2024, 6, 3)))
+
+        Dim typRead As cls_StockOrder = clsStockOrder.GetStockOrder(lOrderID, typConnection, True)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.ReleaseForReceipt)
+        Assert.Equal(New Date(2024, 6, 3), typRead.ReceiptDate.Date)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        Assert.True(clsStockOrder.AssignOrder(New List(Of Long) From {lOrderID}, 7, typConnection))
+        Assert.False(clsStockOrder.AlterReleaseForReceiptFlag(New List(Of Long) From {lOrderID}, False, typConnection, Today))
+        Assert.Contains("UpdateReleaseForReceiptFlag_1", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnAssetEditedKeepsItsNumberAndRecordsTheAmendment()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For nType As Integer = 1 To 2
+            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
+        Next
+        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
+        Assert.True(clsAMS_Product.InsertAMS_Product(New cls_AMS_Product With {.Code = "LAPTOP", .Description = "Laptop"}, typConnection))
+        Dim typAsset As New cls_AMS_Asset With {.ProductID = clsAMS_Product.GetAMS_Product(" WHERE [AMS_Product].[Code] = 'LAPTOP'", typConnection).ID, .LocationID = 3, .PurchaseDate = Today, .PurchaseCost = 1200}
+        Assert.True(clsAsset.InsertAMS_Asset(typAsset, typConnection))
+        typAsset = clsAsset.GetAMS_Asset(typAsset.ID, typConnection)
+        typAsset.Notes = "New battery"
+
+        Assert.True(clsAsset.UpdateAMS_Asset(typAsset, typConnection))
+
+        Assert.Equal("New battery", clsAsset.GetAMS_Asset(typAsset.ID, typConnection).Notes)
+        Assert.Equal("AS0001", clsAsset.GetAssetNo(typAsset.ID, typConnection))
+        Assert.True(clsAsset.IsExist_AssetNo("AS0001", typConnection))
+        Assert.False(clsAsset.IsExist_AssetNo("AS0001", typConnection, typAsset.ID))
+        Assert.Equal(2, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [AMS_Transaction] WHERE [AssetID] = " & typAsset.ID).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReOrderEditedReplacesItsLinesAndWarehousesAndIsDeletedOnlyAtTheStatusExpected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_REORDER", "StockReOrder", "StockReOrderNo", "RO")
+        Dim typReOrder As New cls_StockReOrder With {.Description = "Weekly top-up", .WarehouseID = 2, .SupplierID = 6, .StatusID = 5}
+        typReOrder.StockReOrderLines = {New cls_StockReOrderLine With {.ProductID = 7, .OrderQty = 24, .SupplierID = 6, .WarehouseID = 2}}
+        typReOrder.Warehouses.Add(New cls_StockReOrderWarehouse With {.WarehouseID = 2})
+        typReOrder.MultipleDocuments.Add(New cls_StockReOrderDocuments With {.DocumentID = 31, .DocumentTypeID = 4})
+        Assert.True(clsStockReOrder.InsertStockReOrder(typReOrder, typConnection, False))
+        typReOrder = clsStockReOrder.GetStockReOrder(typReOrder.ID, typConnection)
+        typReOrder.StockReOrderLines = {New cls_StockReOrderLine With {.ProductID = 7, .OrderQty = 30, .SupplierID = 6, .WarehouseID = 2}}
+        typReOrder.Warehouses.Add(New cls_StockReOrderWarehouse With {.WarehouseID = 3})
+
+        Assert.True(clsStockReOrder.UpdateStockReOrder(typReOrder, typConnection, False))
+
+        Assert.Equal(30D, clsStockReOrderLine.GetStockReOrderLine(" WHERE [StockReOrderID] = " & typReOrder.ID, typConnection).OrderQty)
+        Assert.Equal({2L, 3L}, clsStockReOrderWarehouse.GetStockReOrderWarehouseList(" WHERE [StockReOrderID] = " & typReOrder.ID, typConnection).Select(Function(typWH) typWH.WarehouseID).OrderBy(Function(l) l).ToArray())
+        Assert.Equal(31L, clsStockReOrderDocuments.GetStockReOrderDocumentsList(" WHERE [StockReOrderDocuments].[StockReOrderID] = " & typReOrder.ID, typConnection).Single().DocumentID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        Assert.False(clsStockReOrder.DeleteStockReOrder(typReOrder.ID, typConnection, 6))
+        Assert.Contains("clsStockReOrder_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsStockReOrder.DeleteStockReOrder(typReOrder.ID, typConnection, 5))
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockReOrderLine] UNION ALL SELECT [ID] FROM [StockReOrder]").Tables(0).Rows.Count)
     End Sub
 
 End Class
