@@ -326,4 +326,58 @@ Public Class WarehouseMoreJobsTests
         Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockReOrderLine] UNION ALL SELECT [ID] FROM [StockReOrder]").Tables(0).Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub ASubAssetMovedToAnotherParentIsListedUnderItAlone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For nType As Integer = 1 To 2
+            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
+        Next
+        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
+        TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
+        Dim typParents() As cls_AMS_Asset = {New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today}, New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today}}
+        For Each typParent As cls_AMS_Asset In typParents
+            Assert.True(clsAsset.InsertAMS_Asset(typParent, typConnection))
+        Next
+        Dim typChild As New cls_AMS_Asset With {.ProductID = 2, .ParentID = typParents(0).ID, .PurchaseDate = Today}
+        Assert.True(clsAsset.InsertAMS_Asset(typChild, typConnection))
+        typChild = clsAsset.GetAMS_Asset(typChild.ID, typConnection)
+        typChild.ParentID = typParents(1).ID
+
+        Assert.True(clsAsset.UpdateAMS_Asset(typChild, typConnection))
+
+        Assert.Empty(clsSubAsset.GetSubAssets(typParents(0).ID, typConnection))
+        Assert.Equal({typChild.ID}, clsSubAsset.GetSubAssets(typParents(1).ID, typConnection).ToArray())
+        Assert.Equal(typChild.ID, CLng(clsSubAsset.GetSubAsset(typParents(1).ID, typChild.ID, typConnection).AssetID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsWebsiteLinkIsAddedMovedAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLink As New cls_ProductWebsite With {.ProductID = 7, .WebsiteID = 3}
+        Assert.True(clsProductWebsite.InsertProductWebsite(typLink, typConnection))
+        typLink = clsProductWebsite.GetProductWebsite(" WHERE [ProductID] = 7", typConnection)
+        typLink.WebsiteID = 5
+
+        Assert.True(clsProductWebsite.UpdateProductWebsite(typLink, typConnection))
+
+        Assert.Equal(5, clsProductWebsite.GetProductWebsite(typLink.ID, typConnection).WebsiteID)
+        Assert.True(clsProductWebsite.DeleteProductWebsite(typLink, typConnection))
+        Assert.Empty(clsProductWebsite.GetProductWebsiteList(" WHERE [ProductID] = 7", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsLockToASenderIsAddedAndMovedToAnother()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsLockedProducts.InsertLockedProducts(New cls_LockedProducts With {.ProductID = 7, .SenderReceiverID = 11}, typConnection))
+        Dim typLock As cls_LockedProducts = clsLockedProducts.GetLockedProducts(" WHERE [ProductID] = 7", typConnection)
+        typLock.SenderReceiverID = 12
+
+        Assert.True(clsLockedProducts.UpdateLockedProducts(typLock, typConnection))
+
+        Assert.Equal(12L, clsLockedProducts.GetLockedProducts(typLock.ID, typConnection).SenderReceiverID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
