@@ -5,14 +5,14 @@
 Public Class EmailJobsTests
 
     ''' <summary>Adds one row of a parameter list whose NumField1 holds the enum value, and returns its ID.</summary>
-    Private Shared Function AddEnumParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iEnum As Integer, Optional sTextField1 As String = "") As Long
+    Friend Shared Function AddEnumParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iEnum As Integer, Optional sTextField1 As String = "") As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1]) VALUES (@Param, @Code, @Code, @Enum, @Text)",
                                                        New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Enum", iEnum}, {"@Text", sTextField1}}))
         Return typConnection.dbcConnector.Identity
     End Function
 
     ''' <summary>The statuses and numbering of the queue, the run types of one document, and the EMAIL_TEMPLATE folder.</summary>
-    Private Shared Function PrepareQueue(typConnection As clsConnectionVars, eRunType As EnumEmailLogRunType, eDetailRunType As EnumEmailLogDetailRunType) As String
+    Friend Shared Function PrepareQueue(typConnection As clsConnectionVars, eRunType As EnumEmailLogRunType, eDetailRunType As EnumEmailLogDetailRunType) As String
         AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         For Each eStatus In {EnumEmailLogDetailStatus.Created, EnumEmailLogDetailStatus.Pending, EnumEmailLogDetailStatus.CreateEmailFailed}
             AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", eStatus.ToString.ToUpper, eStatus)
@@ -28,7 +28,7 @@ Public Class EmailJobsTests
     End Function
 
     ''' <summary>An active template for the mailing type, with its RTF body in the template folder.</summary>
-    Private Shared Sub AddTemplate(typConnection As clsConnectionVars, sFolder As String, lMailTypeID As Long, sSubject As String, sFilename As String)
+    Friend Shared Sub AddTemplate(typConnection As clsConnectionVars, sFolder As String, lMailTypeID As Long, sSubject As String, sFilename As String)
         Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = sSubject, .TemplateForID = lMailTypeID, .Sender = "office@example.test",
                                                                .Subject = sSubject, .Active = 1, .Filename = sFilename, .DefaultPath = ""}
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
@@ -36,12 +36,12 @@ Public Class EmailJobsTests
     End Sub
 
     ''' <summary>The mailing type of a document with its mail-merge statement, and its template.</summary>
-    Private Shared Sub AddMailing(typConnection As clsConnectionVars, sFolder As String, eType As EnumEmailAndExportType, sMergeName As String, sSubject As String, sFilename As String)
+    Friend Shared Sub AddMailing(typConnection As clsConnectionVars, sFolder As String, eType As EnumEmailAndExportType, sMergeName As String, sSubject As String, sFilename As String)
         AddTemplate(typConnection, sFolder, AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType, sMergeName), sSubject, sFilename)
     End Sub
 
     ''' <summary>A creditor, prospect or debtor with one default e-mail address; returns its ID.</summary>
-    Private Shared Function AddAccount(typConnection As clsConnectionVars, eType As ReferenceType, sAddress As String) As Long
+    Friend Shared Function AddAccount(typConnection As clsConnectionVars, eType As ReferenceType, sAddress As String) As Long
         Dim db = typConnection.dbcConnector
         Select Case eType
             Case ReferenceType.CREDITOR
@@ -57,7 +57,7 @@ Public Class EmailJobsTests
     End Function
 
     ''' <summary>Runs the queue and checks that it left one pending line with this subject, file name and address, and no error.</summary>
-    Private Shared Sub AssertQueued(typConnection As clsConnectionVars, sFolder As String, sSubject As String, sFilename As String, sAddress As String, Optional sFileColumn As String = "TextField3")
+    Friend Shared Sub AssertQueued(typConnection As clsConnectionVars, sFolder As String, sSubject As String, sFilename As String, sAddress As String, Optional sFileColumn As String = "TextField3")
         Dim db = typConnection.dbcConnector
         Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
         Dim tblLines As DataTable = clsEmailLogLines.GetEmailLogLinesByStatus(EnumEmailLogDetailStatus.Pending, typConnection).Tables(0)

@@ -28,7 +28,7 @@ Public Class TransportTests
     End Sub
 
     ''' <summary>The AUTO_NUMBER parameter that numbers consignments: table, column, prefix, digits and starting number.</summary>
-    Private Shared Sub SeedConsignmentNumbering(ByVal typConnection As clsConnectionVars)
+    Friend Shared Sub SeedConsignmentNumbering(ByVal typConnection As clsConnectionVars)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CONSIGNMENT', 'Consignment', 'TMS_Consignment', 'Consignment_Number', 'CN', '', 6, 1)"))
     End Sub
 
