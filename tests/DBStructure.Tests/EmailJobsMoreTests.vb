@@ -4,16 +4,31 @@
 ''' </summary>
 Public Class EmailJobsMoreTests
 
-    ''' <summary>A consignment for the debtor, saved and numbered through the class's own call; returns it.</summary>
-    Private Shared Function AddConsignment(typConnection As clsConnectionVars, lDebtorID As Long) As cls_TMS_Consignment
+    ''' <summary>A consignment for the debtor (and its sender or receiver), saved and numbered through the class's own call; returns it.</summary>
+    Private Shared Function AddConsignment(typConnection As clsConnectionVars, lDebtorID As Long, Optional lSenderID As Long = 0, Optional lReceiverID As Long = 0) As cls_TMS_Consignment
         TransportTests.SeedConsignmentNumbering(typConnection)
-        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders"}
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .SenderID = lSenderID, .ReceiverID = lReceiverID, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders"}
         typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
         typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}
         typConsignment.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
         Return typConsignment
     End Function
+
+    ''' <summary>A sender or receiver with one default e-mail address; returns its ID.</summary>
+    Private Shared Function AddSenderReceiver(typConnection As clsConnectionVars, sCode As String, sAddress As String) As Long
+        Dim db = typConnection.dbcConnector
+        Assert.True(db.ExecSQL("INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+        Dim lID As Long = db.Identity
+        Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lID, .ReferenceType = ReferenceType.SENDERRECEIVER, .EmailAddress = sAddress, .IsDefault = 1}, typConnection)))
+        Return lID
+    End Function
+
+    ''' <summary>Switches a Yes/No client preference on.</summary>
+    Private Shared Sub SwitchOn(typConnection As clsConnectionVars, sFieldName As String)
+        Dim lGroupID As Long = EmailJobsTests.AddEnumParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "TRANSPORT", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, @Name, @Yes)", New Hashtable From {{"@GroupID", lGroupID}, {"@Name", sFieldName}, {"@Yes", clsYesNoVar.Yes(typConnection)}}))
+    End Sub
 
     <Fact>
     Public Sub AConsignmentNoteIsMailedToItsDebtor()
@@ -25,6 +40,59 @@ Public Class EmailJobsMoreTests
         Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForDebtor, typConsignment.Consignment_Number))
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "Consignment CN000001 for ACME", "CN_CN000001.pdf", "freight@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub AConsignmentsProofOfDeliveryIsMailedToItsDebtor()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_POD, EnumEmailLogDetailRunType.Consignment_POD)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_POD, "MAILMERGE_CONSIGNMENT_POD", "Delivered: <<CONSIGNMENTNO>>", "POD_<<CONSIGNMENTNO>>")
+        Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"))
+
+        Assert.True(New clsEmailLog.ConsignmentPOD(typConnection).EmailConsignmentPOD(typConsignment.ID, typConsignment.Consignment_Number))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Delivered: CN000001", "POD_CN000001", "freight@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub APickupNotificationIsMailedToTheConsignmentsSender()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PickupNotification, EnumEmailLogDetailRunType.PickupNotification)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.PickupNotification, "MAILMERGE_CONSIGNMENT_ALERT", "Pickup of <<CONSIGNMENTNO>>", "")
+        Dim lSenderID As Long = AddSenderReceiver(typConnection, "S1", "dock@sender.test")
+        Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), lSenderID)
+
+        Assert.True(New clsEmailLog.PickupNotification(typConnection).EmailPickupNotification(typConsignment.ID, typConsignment.Consignment_Number))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Pickup of CN000001", "Consignment.pdf", "dock@sender.test")
+    End Sub
+
+    <Fact>
+    Public Sub AnInTransitAlertIsMailedToTheConsignmentsReceiverWhenSwitchedOn()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_InTransit_Alert, EnumEmailLogDetailRunType.Consignment_InTransit_Alert)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_InTransit_Alert, "MAILMERGE_CONSIGNMENT_ALERT", "<<CONSIGNMENTNO>> from <<SENDERNAME>> is on its way", "CN_<<CONSIGNMENTNO>>")
+        SwitchOn(typConnection, "CONSIGNMENT_IN_TRANSIT_ALERT")
+        Dim lReceiverID As Long = AddSenderReceiver(typConnection, "R1", "goods-in@receiver.test")
+        Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0, lReceiverID)
+
+        Assert.True(New clsEmailLog.ConsignmentInTransitAlert(typConnection).EmailConsignmentInTransitAlert(typConsignment.ID))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 from Acme Pty Ltd is on its way", "CN_CN000001", "goods-in@receiver.test")
+    End Sub
+
+    <Fact>
+    Public Sub APickupInTransitAlertIsMailedToTheConsignmentsSenderWhenSwitchedOn()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_Pickup_InTransit_Alert, EnumEmailLogDetailRunType.Consignment_Pickup_InTransit_Alert)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_Pickup_InTransit_Alert, "MAILMERGE_CONSIGNMENT_ALERT", "<<CONSIGNMENTNO>> is picked up", "CN_<<CONSIGNMENTNO>>")
+        SwitchOn(typConnection, "CONSIGNMENT_PICKUP_IN_TRANSIT_ALERT")
+        Dim lSenderID As Long = AddSenderReceiver(typConnection, "S1", "dock@sender.test")
+        Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), lSenderID)
+
+        Assert.True(New clsEmailLog.ConsignmentPickupInTransitAlert(typConnection).EmailConsignmentPickupInTransitAlert(typConsignment.ID))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 is picked up", "CN_CN000001", "dock@sender.test")
     End Sub
 
 End Class
