@@ -14569,6 +14569,11 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMER
     'SELECT [fms_invoiceheader].[ID], [fms_invoiceheader].[InvoiceNo], [fms_invoiceheader].[DateField1] AS [InvoiceDate], [fms_invoiceheader].[TotalAmount], (SELECT COUNT(*) FROM [TMS_Consignment] WHERE [TMS_Consignment].[InvoiceID] = [fms_invoiceheader].[ID]) AS [ConsignmentCount], ISNULL([Debtor].[DebtorNo], '''') AS [DebtorCode], ISNULL([Debtor].[DebtorName], '''') AS [DebtorName], ''%CompanyName%'' AS [CompanyName] FROM [fms_invoiceheader] LEFT JOIN [Debtor] ON [Debtor].[ID] = %DebtorID%',
     'Consignment invoice summary mail merge')
 GO
+-- The consignment audit log's mail merge: the run appends " WHERE [ID] = <manifest queue entry>", with the entry's manifest.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_CONSIGNMENT_AUDIT_LOG',
+    'SELECT * FROM (SELECT Q.[ID], Q.[ManifestID], Q.[WhenQueued], ISNULL(M.[ManifestNumber], '''') AS [ManifestNumber] FROM [PDA_ManifestQueue] Q LEFT JOIN [TMS_Manifest] M ON M.[ID] = Q.[ManifestID]) AS [PDA_ManifestQueue]',
+    'Consignment audit log mail merge')
+GO
 -- ==== Transport's fleet, diaries, report designer, registers and tyres: tables, functions and stored statements ====
 -- A debtor's or sender/receiver's delivery charge accounts (ReferenceTypeEnum 1 debtor, 2 sender/receiver)
 CREATE TABLE [DeliveryChargeAccount] (

@@ -30,6 +30,16 @@ Public Class EmailJobsMoreTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, @Name, @Yes)", New Hashtable From {{"@GroupID", lGroupID}, {"@Name", sFieldName}, {"@Yes", clsYesNoVar.Yes(typConnection)}}))
     End Sub
 
+    ''' <summary>A depot saved through its class, with one default e-mail address; returns its ID.</summary>
+    Private Shared Function AddDepot(typConnection As clsConnectionVars, sAddress As String) As Long
+        Dim typDepot As New cls_TMS_Depot With {.Code = "SYD", .Name = "Sydney depot"}
+        typDepot.Address = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}
+        Assert.True(clsTMS_Depot.InsertTMS_Depot(typDepot, typConnection))
+        Dim lID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lID, .ReferenceType = ReferenceType.DEPOT, .EmailAddress = sAddress, .IsDefault = 1}, typConnection)))
+        Return lID
+    End Function
+
     <Fact>
     Public Sub AConsignmentNoteIsMailedToItsDebtor()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
@@ -93,6 +103,54 @@ Public Class EmailJobsMoreTests
         Assert.True(New clsEmailLog.ConsignmentPickupInTransitAlert(typConnection).EmailConsignmentPickupInTransitAlert(typConsignment.ID))
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 is picked up", "CN_CN000001", "dock@sender.test")
+    End Sub
+
+    <Fact>
+    Public Sub AConsignmentPreDeliveryBookingIsMailedToItsReceiver()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ConsignPreDelivery, EnumEmailLogDetailRunType.ConsignPreDelivery)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ConsignPreDelivery, "MAILMERGE_CONSIGNMENT_PRE_DELIVERY", "Delivery booking", "Booking")
+        Dim lReceiverID As Long = AddSenderReceiver(typConnection, "R1", "goods-in@receiver.test")
+        Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0, lReceiverID)
+        Dim typBooking As New cls_TMS_CNPreDelivery With {.SenderReceiverID = lReceiverID, .BookedWith = "Jo at the dock", .BookinDate = #3/12/2026#, .DateCreated = #3/10/2026#}
+        typBooking.CNPreDeliveryLines.Add(New cls_TMS_CNPreDeliveryLine With {.ConsignmentID = typConsignment.ID, .ConfirmedDeliveryDate = #3/12/2026#})
+        Assert.True(clsCNPreDelivery.InsertTMS_CNPreDelivery(typBooking, typConnection))
+
+        Assert.True(clsCNPreDelivery.EmailConfirmationRequest(typConnection, typBooking, False))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Delivery booking", "Booking", "goods-in@receiver.test")
+    End Sub
+
+    <Fact>
+    Public Sub AManifestsNonScannedConsignmentsAlertIsMailedToItsDepot()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ManifestConsignmentNonScannedAlert, EnumEmailLogDetailRunType.ManifestConsignmentNonScannedAlert)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ManifestNonScannedConsignmentAlert, "MAILMERGE_MANIFEST_NON_SCANNED", "Not scanned on <<MANIFESTNO>>", "")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1)"))
+        Dim lDepotID As Long = AddDepot(typConnection, "night-shift@depot.test")
+        Dim typManifest As New cls_TMS_Manifest With {.FromDepotID = lDepotID, .ToDepotID = lDepotID, .FromLocationType = e_LocationType.Depot, .ToLocationType = e_LocationType.Depot}
+        clsTMS_Manifest.PopulateFromDepot(typManifest, typConnection)
+        Assert.True(clsTMS_Manifest.InsertTMS_Manifest(typManifest, typConnection))
+
+        Assert.True(New clsEmailLog.ManifestNonScannedAlert(typConnection).EmailConsignmentNonScannedAlert(typManifest.ID))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Not scanned on SL00001", "Report", "night-shift@depot.test")
+    End Sub
+
+    <Fact>
+    Public Sub AConsignmentAuditLogIsMailedToTheDepotThatScannedIt()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_AuditLog, EnumEmailLogDetailRunType.Consignment_AuditLog)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_AuditLog, "MAILMERGE_CONSIGNMENT_AUDIT_LOG", "Scan audit at <<DEPOTCODE>>", "Audit")
+        Dim lDepotID As Long = AddDepot(typConnection, "night-shift@depot.test")
+        ' The device queued an audit-log report, and its scan was logged at the depot under that queue entry.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PDA_ManifestQueue] ([UpdateType]) VALUES (@Type)", New Hashtable From {{"@Type", CInt(e_ManifestQueueAction.EmailAuditLogReport)}}))
+        Dim lQueueID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsBarcodeScanLog.InsertBarcodeScanLog(New cls_BarcodeScanLog With {.Barcode = "CN000001001", .DepotID = lDepotID, .ManifestQueueID = lQueueID}, typConnection))
+
+        Assert.True(New clsEmailLog.ConsignmentAuditLog(typConnection).EmailConsignmentAuditLog(lQueueID))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Scan audit at SYD", "Audit", "night-shift@depot.test")
     End Sub
 
 End Class
