@@ -2248,7 +2248,7 @@ Public Class clsEmailLog
                 Select Case eEmailLogHeaderRunType
                     Case EnumEmailLogRunType.DataWizard_Report
                         sOutputType = typReport._TaskSchedule.GetConfigValue("DATAWIZARDREPORT_OUTPUT_TYPE").Trim
-                        lAttachmentFileTypeID = _typConnection.prmParameters.GetParamID("EMAIL_ATTACH_FILE_TYPE", 2, sOutputType, 4)
+                        lAttachmentFileTypeID = clsParamVar.GetClass(_typConnection, "EMAIL_ATTACH_FILE_TYPE", ManageParameters.ReturnTypes.Code, sOutputType, False).NumField1
 
                         EmailDataWizardDocument = CreateEmailLog(eEmailLogHeaderRunType, typReport.ID, _typConnection, EnumEmailLogDetailRunType.DataWizardReport, typReport.Name, lAttachmentFileTypeID)
 
@@ -2275,7 +2275,7 @@ Public Class clsEmailLog
                 Select Case eEmailLogHeaderRunType
                     Case EnumEmailLogRunType.DataWizard_Form
                         sOutputType = typForm._TaskSchedule.GetConfigValue("DATAWIZARDFORM_OUTPUT_TYPE").Trim
-                        lAttachmentFileTypeID = _typConnection.prmParameters.GetParamID("EMAIL_ATTACH_FILE_TYPE", 2, sOutputType, 4)
+                        lAttachmentFileTypeID = clsParamVar.GetClass(_typConnection, "EMAIL_ATTACH_FILE_TYPE", ManageParameters.ReturnTypes.Code, sOutputType, False).NumField1
 
                         EmailDataWizardDocument = CreateEmailLog(eEmailLogHeaderRunType, typForm.ID, _typConnection, EnumEmailLogDetailRunType.DataWizardForm, typForm.Name, lAttachmentFileTypeID)
 

@@ -153,4 +153,49 @@ Public Class EmailJobsMoreTests
         EmailJobsTests.AssertQueued(typConnection, sFolder, "Scan audit at SYD", "Audit", "night-shift@depot.test")
     End Sub
 
+    <Fact>
+    Public Sub ASalesQuotesProFormaInvoiceIsMailedToItsCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesQuote, EnumEmailLogDetailRunType.ProFormaInvoice_SalesQuote)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesQuote, "MAILMERGE_SALES_QUOTE", "Pro forma invoice <<ORDERNO>>", "PF_<<DOCUMENTNO>>")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [SalesOrder_Quote] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('Q-22', '0', @Debtor)", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Assert.True(New clsEmailLog.ProFormaInvoice_SalesQuote(typConnection).EmailProFormaInvoice_SalesQuote(db.Identity, "Q-22"))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Pro forma invoice Q-22-0", "PF_Q-22-0.pdf", "accounts@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub ADataWizardReportIsMailedToTheRecipientsOfItsSchedule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.DataWizard_Report, EnumEmailLogDetailRunType.DataWizardReport)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.DataWizardReport, "MAILMERGE_DATAWIZARD_REPORT", "<<DWZ_NAME>>: <<DWZ_DESC>>", "<<DWZ_NAME>>")
+        EmailJobsTests.AddEnumParam(typConnection, "EMAIL_ATTACH_FILE_TYPE", "PDF", eEmailAttachFileType.PDF)
+        Dim lRecipientsID As Long = EmailJobsTests.AddEnumParam(typConnection, "TASKSCHEDULECONFIG", "DATAWIZARDREPORT_EMAIL_RECIPIENTS", 0)
+        Dim lOutputID As Long = EmailJobsTests.AddEnumParam(typConnection, "TASKSCHEDULECONFIG", "DATAWIZARDREPORT_OUTPUT_TYPE", 0)
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Sales", .Description = "Sales orders"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "Sales", .ViewAlias = "S", .ViewOrder = 1})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        ' The report is saved, then its schedule is set with its recipients and output type, as the report's screen does.
+        Assert.True(clsDWZ_Report.InsertDWZReport(New cls_DWZ_Report(typConnection) With {.Name = "Open orders", .Description = "Orders not yet shipped", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}, typConnection))
+        Dim typReport As cls_DWZ_Report = clsDWZ_Report.GetDWZReport("WHERE [Name] = 'Open orders'", typConnection)
+        With typReport._TaskSchedule
+            .TaskType = eTaskType.DataWizardReport
+            .ScheduleName = "Open orders"
+            .Enabled = DBConnector.YesNoType.Yes
+            .TaskFrequency.ScheduleType = eTaskScheduleType.RunManuallyOnRequest
+            .TaskScheduleConfig.Add(New cls_TaskScheduleConfig With {.TaskConfigID = lRecipientsID, .ConfigValue = "sales@example.test"})
+            .TaskScheduleConfig.Add(New cls_TaskScheduleConfig With {.TaskConfigID = lOutputID, .ConfigValue = "PDF"})
+        End With
+        Assert.True(clsDWZ_Report.UpdateDWZReport(typReport, typConnection))
+
+        Assert.True(New clsEmailLog.DataWizard(typConnection).EmailDataWizardDocument(clsDWZ_Report.GetDWZReport(typReport.ID, typConnection), EnumEmailLogRunType.DataWizard_Report))
+
+        ' The line keeps the output type as its attachment type, which the attachment step reads back as the enum.
+        Assert.Equal(CInt(eEmailAttachFileType.PDF), CInt(typConnection.dbcConnector.GetDataTable("SELECT [NumField1] FROM [EmailLogLines]").Rows(0)(0)))
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Open orders: Orders not yet shipped", "Open orders", "sales@example.test")
+    End Sub
+
 End Class
