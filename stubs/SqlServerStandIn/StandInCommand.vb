@@ -163,7 +163,7 @@ Public Class StandInCommand
                     Next
                 Case StatementKind.Sql
                     Dim asProbe As String() = ProbeTypes(st, dicVariables)
-                    Using cmd = NewSqliteCommand(st.Sql, dicVariables)
+                    Using cmd = NewSqliteCommand(WithInsertColumns(st.Sql), dicVariables)
                         Using rdr = cmd.ExecuteReader()
                             If rdr.FieldCount > 0 Then
                                 ds.Tables.Add(ReadTable(rdr, "Table" & If(ds.Tables.Count = 0, "", ds.Tables.Count.ToString()), ColumnTypes(st, asProbe, rdr.FieldCount)))
@@ -236,6 +236,29 @@ Public Class StandInCommand
             End Select
         Next
         Return False
+    End Function
+
+    ''' <summary>
+    ''' INSERT INTO table SELECT / VALUES with no column list: SQL Server fills the table's columns but its IDENTITY one,
+    ''' in order; SQLite counts the AUTOINCREMENT column too, so the others are named.
+    ''' </summary>
+    Private Function WithInsertColumns(sSql As String) As String
+        Dim mtc = Text.RegularExpressions.Regex.Match(sSql, "^\s*INSERT\s+INTO\s+((?:\[[^\]]+\]|""[^""]+""|\w+)(?:\.(?:\[[^\]]+\]|""[^""]+""|\w+))*)\s+(?=SELECT\b|VALUES\b)", Text.RegularExpressions.RegexOptions.IgnoreCase)
+        If Not mtc.Success Then Return sSql
+        Dim asName As String() = mtc.Groups(1).Value.Split("."c)
+        Dim sTable As String = asName(asName.Length - 1).Trim("["c, "]"c, """"c)
+        Dim lstColumns As New List(Of String)
+        Using cmd = NewSqliteCommand("SELECT [sql] FROM sqlite_master WHERE [type] = 'table' AND [name] = @__table COLLATE NOCASE", New Dictionary(Of String, Object) From {{"@__table", sTable}})
+            If Not If(TryCast(cmd.ExecuteScalar(), String), "").ToUpperInvariant().Contains("AUTOINCREMENT") Then Return sSql
+        End Using
+        Using cmd = NewSqliteCommand("PRAGMA table_info(""" & sTable.Replace("""", """""") & """)", Nothing)
+            Using rdr = cmd.ExecuteReader()
+                While rdr.Read()
+                    If Convert.ToInt64(rdr("pk")) = 0 Then lstColumns.Add("""" & CStr(rdr("name")).Replace("""", """""") & """")
+                End While
+            End Using
+        End Using
+        Return sSql.Substring(0, mtc.Length) & "(" & String.Join(", ", lstColumns) & ") " & sSql.Substring(mtc.Length)
     End Function
 
     ''' <summary>
