@@ -125,4 +125,55 @@ Public Class ServicesMoreJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub UsersMenuHoverDelayIsTheirOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        sysInfo.SystemCurrentVersion = "1.65"
+        Dim typPreferences As New cls_UserPreferences With {.UserID = 6, .UseMenuHoverDelay = DBConnector.YesNoType.Yes}
+        typPreferences.MenuHoverDelay(typConnection) = 400
+        Assert.True(clsUserPreferences.InsertUserPreferences(typPreferences, typConnection))
+
+        Assert.Equal(400, clsUserPreferences.GetMenuHoverDelay(6, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SupportStatusRowGivesItsStatus()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'OPEN', 'Open', @p0, 1)", CInt(ICS_Enums.eSupportStatus.Open))
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'CLOSED', 'Closed', @p0, 1)", CInt(ICS_Enums.eSupportStatus.Closed))
+        clsSupport_StatusVariables.LoadData(typConnection)
+
+        Assert.Equal(ICS_Enums.eSupportStatus.Closed, clsSupport_StatusVariables.GetStatusEnum(clsSupport_StatusVariables.lStatusID_Closed, typConnection))
+        Assert.Equal(ICS_Enums.eSupportStatus.Open, clsSupport_StatusVariables.GetStatusEnum(clsSupport_StatusVariables.lStatusID_Open, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CrmNoteOnAConsignmentIsFoundAndClosingItOpensTheNextVisit()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'CRM_NOTES', 'CRM notes', 'CRM_Notes', 'TxnNo', 'CN', 4, 1, 1)")
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CRM_STATUS', 'OPEN', 'Open', 0, 1), ('CRM_STATUS', 'CLOSED', 'Closed', 1, 1)")
+        Dim lWeeksID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('INTERVAL', 'WEEK', 'Weeks', 2, 1)")
+        ' The status IDs are kept for the process; this database's rows are read afresh.
+        clsCRM_Notes.StatusID_Open(typConnection) = 0
+        clsCRM_Notes.StatusID_Closed(typConnection) = 0
+        Dim typNote As New cls_CRM_Notes With {.TxnDate = #2026-06-17#, .Detail = "Follow up the delivery", .Contact = "Jo",
+                                               .StatusID = clsCRM_Notes.StatusID_Open(typConnection), .RecurrenceFlag = DBConnector.YesNoType.Yes,
+                                               .RecurrenceInterval = 1, .RecurrenceIntervalID = lWeeksID, .NextDueDate = #2026-06-24#,
+                                               .DocReferenceType = ReferenceType.CONSIGNMENT, .DocReferenceID = 31}
+        Assert.True(clsCRM_Notes.InsertCRM_Notes(typNote, typConnection))
+        Assert.True(clsCRM_Notes.DoesCRMNoteExist(ReferenceType.CONSIGNMENT, 31, typConnection))
+        Assert.False(clsCRM_Notes.DoesCRMNoteExist(ReferenceType.CONSIGNMENT, 32, typConnection))
+
+        Dim typRead As cls_CRM_Notes = clsCRM_Notes.GetCRM_Notes(typNote.ID, typConnection)
+        typRead.StatusID = clsCRM_Notes.StatusID_Closed(typConnection)
+        Assert.True(clsCRM_Notes.UpdateCRM_Notes(typRead, typConnection))
+        Dim typNext As cls_CRM_Notes = clsCRM_Notes.GetCRM_Notes(" WHERE [PreviousTaskID] = " & typNote.ID, typConnection)
+        Assert.Equal("CN0002", typNext.TxnNo)
+        Assert.Equal(clsCRM_Notes.StatusID_Open(typConnection), typNext.StatusID)
+        Assert.Equal(clsCRM_Notes.StatusID_Closed(typConnection), clsCRM_Notes.GetCRM_Notes(typNote.ID, typConnection).StatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
