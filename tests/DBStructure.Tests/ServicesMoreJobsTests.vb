@@ -176,4 +176,17 @@ Public Class ServicesMoreJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SyncScheduleCodeIsTakenOnlyByAnotherSchedule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typSchedule As New cls_SYN_Schedule With {.Code = "NIGHTLY", .Name = "Every night", .JobID = 1, .StartDateTime = #2026-05-01 23:00#, .EndDateTime = #2026-12-31 23:00#, .Frequency = 1}
+        Assert.True(clsSYN_Schedule.InsertSYN_Schedule(typSchedule, typConnection))
+        Dim lID As Long = clsSYN_Schedule.GetSYN_Schedule(" WHERE [Code] = 'NIGHTLY'", typConnection).ID
+
+        Assert.True(clsSYN_Schedule.IsExist_SYN_Schedule("NIGHTLY", typConnection))
+        Assert.False(clsSYN_Schedule.IsExist_SYN_Schedule("NIGHTLY", typConnection, lID))
+        Assert.False(clsSYN_Schedule.IsExist_SYN_Schedule("HOURLY", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -423,6 +423,10 @@ Public Class SharedClassJobsTests
         typConnection.chlHandler.ServerInterface = clsServer
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
         Dim lNoPodID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "NOPOD", eConsignOperStatus.NoPOD)
+        ' The consignment statuses are kept for the whole process: they are read afresh from this database.
+        Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags).SetValue(Nothing, Nothing)
+        GetType(clsConsignmentStatusVar).GetField("_bInitialised", eFlags).SetValue(Nothing, False)
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000002')")
         Dim sPdf As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".pdf")
         File.WriteAllText(sPdf, "%PDF-1.4 signed")
