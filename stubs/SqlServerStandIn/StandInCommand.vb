@@ -308,6 +308,7 @@ Public Class StandInCommand
             If Not arg.IsDefault Then dicProcedure(rtn.Parameters(k).Name) = Evaluate(arg.Sql, dicVariables)
         Next
         For Each prm In rtn.Parameters
+            If prm.Type IsNot Nothing Then Database.VariableTypes(prm.Name) = prm.Type
             If dicProcedure.ContainsKey(prm.Name) Then Continue For
             If prm.DefaultValue Is Nothing Then Throw New InvalidOperationException("Procedure or function '" & rtn.Name & "' expects parameter '" & prm.Name & "', which was not supplied.")
             dicProcedure(prm.Name) = Evaluate(TSqlBatch.Rewrite(prm.DefaultValue), dicProcedure)
@@ -337,6 +338,7 @@ Public Class StandInCommand
         If aoArguments.Length <> rtn.Parameters.Count Then Throw New InvalidOperationException("An insufficient number of arguments were supplied for the procedure or function " & rtn.Name & ".")
         Dim dicFunction = NewVariables()
         For k As Integer = 0 To aoArguments.Length - 1
+            If rtn.Parameters(k).Type IsNot Nothing Then db.VariableTypes(rtn.Parameters(k).Name) = rtn.Parameters(k).Type
             dicFunction(rtn.Parameters(k).Name) = If(aoArguments(k), DBNull.Value)
         Next
         Dim dicCaller = db.Variables

@@ -20,6 +20,7 @@ Public Class StandInConnection
             SqliteFunction.RegisterFunction(typ)
         Next
         SqliteFunction.RegisterFunction(GetType(TSqlDecimalText))
+        SqliteFunction.RegisterFunction(GetType(TSqlDateOfColumn))
     End Sub
 
     ''' <summary>The shared SQLite connection to the file, while this connection is open.</summary>
@@ -215,6 +216,7 @@ Friend Class StandInDatabase
 
     ''' <summary>The places of each column name that every table of the database declares decimal with the same places (MONEY: 2, as text shows it).</summary>
     Private _dicDecimalPlaces As Dictionary(Of String, Integer)
+    Private _dicDateTimeColumns As Dictionary(Of String, Boolean)
     Private _lDecimalPlacesSchema As Long = -1
 
     ''' <summary>
@@ -227,6 +229,7 @@ Friend Class StandInDatabase
             Dim lSchema As Long = Convert.ToInt64(cmd.ExecuteScalar())
             If lSchema <> _lDecimalPlacesSchema Then
                 Dim dicPlaces As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+                Dim dicDateTimes As New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
                 Dim lstTables As New List(Of String)
                 cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table'"
                 Using rdr = cmd.ExecuteReader()
@@ -252,16 +255,37 @@ Friend Class StandInDatabase
                             Dim sName As String = rdr.GetString(1)
                             If dicPlaces.TryGetValue(sName, iKept) AndAlso iKept <> iPlaces Then iPlaces = -1
                             dicPlaces(sName) = iPlaces
+                            Dim bDateTime As Boolean = sName0 = "DATETIME" OrElse sName0 = "DATETIME2" OrElse sName0 = "SMALLDATETIME"
+                            Dim bKept As Boolean
+                            If dicDateTimes.TryGetValue(sName, bKept) Then bDateTime = bDateTime AndAlso bKept
+                            dicDateTimes(sName) = bDateTime
                         End While
                     End Using
                 Next
                 _dicDecimalPlaces = dicPlaces
+                _dicDateTimeColumns = dicDateTimes
                 _lDecimalPlacesSchema = lSchema
             End If
         End Using
         Dim iResult As Integer
         If _dicDecimalPlaces.TryGetValue(sColumn, iResult) Then Return iResult
         Return -1
+    End Function
+
+    ''' <summary>
+    ''' True where every table of the database that has a column sColumn declares it DATETIME (DATETIME2, SMALLDATETIME);
+    ''' for a variable (@v), where it was last declared so.
+    ''' </summary>
+    Friend Function IsDateTimeColumn(sColumn As String) As Boolean
+        If sColumn.StartsWith("@") Then
+            Dim sType As String = Nothing
+            If Not VariableTypes.TryGetValue(sColumn, sType) Then Return False
+            Dim sWord As String = sType.Split({"("c, " "c}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+            Return sWord IsNot Nothing AndAlso {"DATETIME", "DATETIME2", "SMALLDATETIME"}.Contains(sWord.ToUpperInvariant())
+        End If
+        DecimalPlaces(sColumn)
+        Dim bResult As Boolean
+        Return _dicDateTimeColumns.TryGetValue(sColumn, bResult) AndAlso bResult
     End Function
 
     ''' <summary>Runs one statement with no result on the shared connection.</summary>

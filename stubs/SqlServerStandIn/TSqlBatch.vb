@@ -6,7 +6,7 @@
 ' numbers glued to a keyword (1ORDER BY), [name ] with trailing spaces, table variables, OUTPUT ... [INTO @t],
 ' CROSS / OUTER APPLY, FOR XML PATH(''), STRING_AGG ... WITHIN GROUP, WHILE and cursors, variables set inside a statement, the database's functions and EXEC of its
 ' procedures (TSqlRoutines), BEGIN TRANSACTION ... COMMIT, TOP 100 PERCENT, #temporary tables and SELECT ... INTO, SYS.OBJECTS, sysobjects and syscomments, ALTER VIEW,
-' a select item T.col named col for ORDER BY, text written from a date compared with a column as a date). SQLite runs the result; the
+' a select item T.col named col for ORDER BY, text written from a date compared with a column as a date, ISNULL of a DATETIME column with a date in text). SQLite runs the result; the
 ' types SQL Server gives a SELECT's expressions (CAST, CONVERT, functions, ISNULL) go with the statement (ColumnTypes).
 
 Friend Enum TokenKind
@@ -98,6 +98,7 @@ Friend Module TSqlBatch
     Private ReadOnly _TextTypes As String() = {"CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "UNIQUEIDENTIFIER", "SYSNAME"}
     Private ReadOnly _rgxSlashDate As New Text.RegularExpressions.Regex("^'\d{4}/\d{2}/\d{2}( \d{2}:\d{2}(:\d{2})?)?'$")
     Private ReadOnly _rgxIsoDate As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}T\d{2}:\d{2}(:\d{2}(\.\d+)?)?'$")
+    Private ReadOnly _rgxDateText As New Text.RegularExpressions.Regex("^'\d{4}-\d{2}-\d{2}([ T]\d{2}:\d{2}(:\d{2}(\.\d+)?)?)?'$")
     Private ReadOnly _DateTypes As String() = {"DATETIME", "DATETIME2", "SMALLDATETIME", "DATE", "TIME", "DATETIMEOFFSET"}
     ''' <summary>SQL Server's own @@ functions; any other @@name is a variable of the batch.</summary>
     Private ReadOnly _SystemVariables As String() = {"IDENTITY", "ROWCOUNT", "ERROR", "TRANCOUNT", "VERSION", "SERVERNAME", "SPID",
@@ -1025,6 +1026,7 @@ Friend Module TSqlBatch
                 lst.InsertRange(i, lstCall)
             ElseIf tok.IsWord("ISNULL") AndAlso bCall Then
                 lst(i) = New Token(TokenKind.Word, "IFNULL")
+                DateTextAsColumnsType(lst, iNext)
             ElseIf tok.IsWord("DATEADD", "DATEDIFF", "DATEPART") AndAlso bCall Then
                 ' The date part is a bare word in T-SQL; the SQLite function takes it as text.
                 Dim iPart = NextSignificant(lst, iNext)
@@ -1211,6 +1213,30 @@ Friend Module TSqlBatch
             lst.InsertRange(iText, lstColumn)
             lst.InsertRange(iText, {New Token(TokenKind.Word, "TSQL_ASDATEOF"), New Token(TokenKind.Symbol, "(")})
         Next
+    End Sub
+
+    ''' <summary>
+    ''' ISNULL(column or @variable, 'date text') (the parentheses opening at iOpen): SQL Server gives the first argument's
+    ''' type, so where it is a DATETIME, ISNULL(MfgDate, '1900-01-01') is the date 1900-01-01 00:00:00.000; the text becomes
+    ''' TSQL_DATEOFCOLUMN('column', 'text'), the text as the stand-in keeps such a date where the database declares the
+    ''' column (or the batch or procedure the variable) DATETIME.
+    ''' </summary>
+    Private Sub DateTextAsColumnsType(lst As List(Of Token), iOpen As Integer)
+        Dim iClose = MatchingParen(lst, iOpen)
+        Dim iComma As Integer = -1, iDepth As Integer = 0
+        For j As Integer = iOpen + 1 To iClose - 1
+            If lst(j).IsSymbol("(") Then iDepth += 1
+            If lst(j).IsSymbol(")") Then iDepth -= 1
+            If iDepth = 0 AndAlso lst(j).IsSymbol(",") Then iComma = j : Exit For
+        Next
+        If iComma < 0 Then Exit Sub
+        Dim iColumn = NextSignificant(lst, iOpen), iColumnEnd = PrevSignificant(lst, iComma)
+        Dim iText = NextSignificant(lst, iComma)
+        If iColumn < 0 OrElse iColumnEnd < iColumn Then Exit Sub
+        If Not (IsColumnReference(lst, iColumn, iColumnEnd) OrElse (iColumn = iColumnEnd AndAlso lst(iColumn).Text.StartsWith("@") AndAlso Not lst(iColumn).Text.StartsWith("@@"))) Then Exit Sub
+        If iText < 0 OrElse lst(iText).Kind <> TokenKind.Text OrElse NextSignificant(lst, iText) <> iClose OrElse Not _rgxDateText.IsMatch(lst(iText).Text) Then Exit Sub
+        lst.Insert(iText + 1, New Token(TokenKind.Symbol, ")"))
+        lst.Insert(iText, New Token(TokenKind.Word, "TSQL_DATEOFCOLUMN('" & TSqlRoutines.PlainName(lst(iColumnEnd).Text).Replace("'", "''") & "', "))
     End Sub
 
     ''' <summary>True where tokens iStart..iEnd hold CONVERT(a text type, x, a style number): a date written as text.</summary>

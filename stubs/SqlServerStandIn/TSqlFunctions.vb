@@ -293,6 +293,22 @@ Public Class TSqlAsDateOf
     End Function
 End Class
 
+''' <summary>
+''' TSQL_DATEOFCOLUMN('column' or '@variable', text): the default of ISNULL(column, text) as SQL Server types it, the
+''' column's (variable's) type: where the database declares the column DATETIME (or the variable was declared one), the
+''' text as the stand-in keeps a date ('1900-01-01' is '1900-01-01 00:00:00.000'); else the text as it is.
+''' </summary>
+<SqliteFunction(Name:="TSQL_DATEOFCOLUMN", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlDateOfColumn
+    Inherits SqliteFunction
+    Private ReadOnly _dbOwner As StandInDatabase = StandInDatabase.Opening
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        If IsNull(args(1)) OrElse Not _dbOwner.IsDateTimeColumn(Convert.ToString(args(0))) Then Return args(1)
+        Return ToDate(args(1)).ToString(DateFormat, CultureInfo.InvariantCulture)
+    End Function
+End Class
+
 ''' <summary>OBJECTPROPERTY(id, 'IsMSShipped'): 0, for no object of the database came with SQL Server.</summary>
 <SqliteFunction(Name:="OBJECTPROPERTY", Arguments:=2, FuncType:=FunctionType.Scalar)>
 Public Class TSqlObjectProperty

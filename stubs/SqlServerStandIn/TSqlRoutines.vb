@@ -15,6 +15,8 @@
 
 Friend Class TSqlRoutineParameter
     Public Name As String
+    ''' <summary>The declared type, as written (DATETIME, DECIMAL(18,4), ...).</summary>
+    Public Type As String
     ''' <summary>The default value's tokens, or Nothing where the parameter has none.</summary>
     Public DefaultValue As List(Of Token)
 End Class
@@ -172,6 +174,11 @@ Friend Module TSqlRoutines
                 If iName < 0 Then Continue For
                 Dim prm As New TSqlRoutineParameter With {.Name = lstPart(iName).Text}
                 Dim iEquals = lstPart.FindIndex(Function(t) t.IsSymbol("="))
+                Dim iType = NextSignificant(lstPart, iName)
+                If iType >= 0 AndAlso lstPart(iType).IsWord("AS") Then iType = NextSignificant(lstPart, iType)
+                Dim iTypeEnd = lstPart.FindIndex(Math.Max(iType, 0), Function(t) t.IsSymbol("=") OrElse t.IsWord("OUTPUT", "OUT", "READONLY"))
+                If iTypeEnd < 0 Then iTypeEnd = lstPart.Count
+                If iType >= 0 AndAlso iType < iTypeEnd Then prm.Type = TSqlBatch.Join(lstPart, iType, iTypeEnd - 1).Trim()
                 If iEquals >= 0 Then
                     Dim iEnd = lstPart.FindIndex(iEquals, Function(t) t.IsWord("OUTPUT", "OUT", "READONLY"))
                     If iEnd < 0 Then iEnd = lstPart.Count

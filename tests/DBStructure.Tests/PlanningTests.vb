@@ -8,7 +8,7 @@ Public Class PlanningTests
     ''' formula 1's only work centre, and a batch card of decQuantity PAINT made at 100 an hour.
     ''' Returns the card's ID and sets the work centre's and shift's IDs.
     ''' </summary>
-    Private Shared Function SeedCardOnWorkCentre(typConnection As clsConnectionVars, decQuantity As Decimal, ByRef lWorkCentreID As Long, ByRef lShiftID As Long) As Long
+    Friend Shared Function SeedCardOnWorkCentre(typConnection As clsConnectionVars, decQuantity As Decimal, ByRef lWorkCentreID As Long, ByRef lShiftID As Long) As Long
         ' The schema holds the batch card statuses.
         Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
 

@@ -437,8 +437,20 @@ Public Class SharedClassJobsTests
         Finally
             File.Delete(sPdf)
         End Try
-        Assert.True(clsPOD.SetConsignmentToNoPOD(lConsignmentID, typConnection))
-        Assert.Equal(lNoPodID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [PhysicalStatusID] FROM [TMS_Consignment]").Rows(0)(0)))
+        ' The consignment statuses are kept for the process from the first database that read them.
+        Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        Dim fnForget = Sub()
+                           GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags).SetValue(Nothing, Nothing)
+                           GetType(clsConsignmentStatusVar).GetField("_bInitialised", eFlags).SetValue(Nothing, False)
+                       End Sub
+        fnForget()
+        Try
+            clsConsignmentStatusVar.Initialise(typConnection)
+            Assert.True(clsPOD.SetConsignmentToNoPOD(lConsignmentID, typConnection))
+            Assert.Equal(lNoPodID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [PhysicalStatusID] FROM [TMS_Consignment]").Rows(0)(0)))
+        Finally
+            fnForget()
+        End Try
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

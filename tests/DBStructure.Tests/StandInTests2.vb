@@ -199,4 +199,19 @@ Public Class StandInTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ABatchsUndatedStockRecordIsFoundAgainByItsDefaultDate()
+        ' ISNULL(MfgDate, '1900-01-01') = '1900-01-01T00:00:00.000': SQL Server gives ISNULL the DATETIME column's type and
+        ' compares dates, so the second call finds the undated record and adds none; so does a dated one.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colStock As Hashtable = SeedStoredProduct(typConnection)
+        For Each dteMfg As Date In {Date.MinValue, #3/2/2026#}
+            Dim typBatch As New cls_WMS_ProdWHBatchBin With {.ProductID = CLng(colStock("@ProductID")), .WarehouseID = 2, .BinLocationID = CLng(colStock("@BinID")), .Serial_Batch = "B7", .MfgDate = dteMfg}
+            Assert.True(clsProductWarehouseBatchBin.CreateDefaultEntryIfMissing(typBatch, typConnection) > 0)
+            Assert.Equal(0L, clsProductWarehouseBatchBin.CreateDefaultEntryIfMissing(typBatch, typConnection))
+        Next
+        Assert.Equal(2L, CLng(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [WMS_ProdWHBatchBin] WHERE [Serial_Batch] = 'B7'").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
