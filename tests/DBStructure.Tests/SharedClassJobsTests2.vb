@@ -175,4 +175,28 @@ Public Class SharedClassJobsTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AShiftMadeUnavailableOnADayIsRefusedWithItsReason()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lShiftID As Long = Add(typConnection, "INSERT INTO [Shift] ([Code], [Name], [ReportingDateAdjust]) VALUES ('DAY', 'Day shift', 0)")
+        Dim lReasonID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('UNAVAILABLE_REASON', 'HOLIDAY', 'Public holiday')")
+        Dim fnDay = Function() New cls_UnavailableDates With {.WarehouseID = 0, .WorkCentreID = 4, .ShiftID = lShiftID, .UnavailReasonID = lReasonID, .DateDayUnavail = #1/26/2027#, .Active = 1, .TypeID = e_UnavailableDateType.FML}
+        Assert.True(clsUnavailableDates.Insert_UnavailableDates(fnDay(), typConnection))
+
+        Assert.True(clsUnavailableDates.IsExist_UnavailableDate(fnDay(), typConnection))
+        Dim sCode As String = "", sText As String = ""
+        Assert.False(clsUnavailableDates.IsShiftAvailable(#1/26/2027#, 0, 4, lShiftID, typConnection, e_UnavailableDateType.FML, sCode, sText))
+        Assert.Equal("HOLIDAY Public holiday", sCode & " " & sText)
+        Assert.True(clsUnavailableDates.IsShiftAvailable(#1/27/2027#, 0, 4, lShiftID, typConnection, e_UnavailableDateType.FML))
+        Assert.True(clsUnavailableDates.IsShiftAvailable(#1/26/2027#, 0, 5, lShiftID, typConnection, e_UnavailableDateType.FML))
+        Assert.Equal(1, clsUnavailableDates.Get_UnavailableDateCount(#1/26/2027#, e_UnavailableDateType.FML, 0, 0, 0, 0, typConnection))
+        ' The planner's list of every unavailable day: the 26th stops the shift at that work centre only.
+        Dim sdUnavailable = clsUnavailableDates.Get_AllUnavailableDates(typConnection)
+        Dim lDayID As Long
+        Assert.False(clsUnavailableDates.ThisDayUnavailable(#1/26/2027#, 0, 4, New cls_Shift With {.ID = lShiftID}, sdUnavailable, typConnection, lDayID))
+        Assert.Equal(lDayID, clsUnavailableDates.Get_UnavailableDate(lDayID, typConnection).ID)
+        Assert.True(clsUnavailableDates.ThisDayUnavailable(#1/26/2027#, 0, 5, New cls_Shift With {.ID = lShiftID}, sdUnavailable, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
