@@ -199,4 +199,21 @@ Public Class SharedClassJobsTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APartysNumbersAreListedByTypeAndItsDefaultPicked()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Sender/receiver 7 has a mobile, a default telephone and a fax; sender/receiver 8 a telephone.
+        For Each oRow In {New Object() {7, 31, "0400 111 222", 0}, New Object() {7, 32, "02 9999 0000", 1}, New Object() {7, 33, "02 9999 0001", 0}, New Object() {8, 32, "03 8888 0000", 1}}
+            Add(typConnection, "INSERT INTO [Telephone] ([ReferenceID], [ReferenceType], [TelephoneTypeID], [TelephoneNo], [IsDefault]) VALUES (@p0, @p1, @p2, @p3, @p4)", oRow(0), CInt(ReferenceType.SENDERRECEIVER), oRow(1), oRow(2), oRow(3))
+        Next
+
+        Assert.Equal(3, clsTelephone.GetTelephone(typConnection, ReferenceType.SENDERRECEIVER, 7).Tables(0).Rows.Count)
+        Assert.Equal("0400 111 222", Assert.Single(clsTelephone.GetTelephoneByType(typConnection, ReferenceType.SENDERRECEIVER, 7, 31)).TelephoneNo)
+        Dim typNumbers() As cls_Telephone = clsTelephone.GetTelephoneByType(typConnection, ReferenceType.SENDERRECEIVER, 7, 31).Concat(clsTelephone.GetTelephoneByType(typConnection, ReferenceType.SENDERRECEIVER, 7, 32)).ToArray()
+        Assert.Equal("02 9999 0000", clsTelephone.GetDefaultPhoneFax(typNumbers, TelephoneType.Telephone, typConnection))
+        ' None of them is the default when none is marked so.
+        Assert.Equal("", clsTelephone.GetDefaultPhoneFax(typNumbers.Take(1).ToArray(), TelephoneType.Telephone, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
