@@ -437,6 +437,10 @@ Public Class SharedClassJobsTests
         Finally
             File.Delete(sPdf)
         End Try
+        ' The consignment statuses are kept for the whole process from the first database asked: read them from this one.
+        Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags).SetValue(Nothing, Nothing)
+        GetType(clsConsignmentStatusVar).GetField("_bInitialised", eFlags).SetValue(Nothing, False)
         Assert.True(clsPOD.SetConsignmentToNoPOD(lConsignmentID, typConnection))
         Assert.Equal(lNoPodID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [PhysicalStatusID] FROM [TMS_Consignment]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
