@@ -438,4 +438,123 @@ Public Class TransportMoreJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ContainerArrivesOnItsManifestAndIsTakenOffKeepingItsTracking()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typContainer As New cls_TMS_Container With {.ContainerNo = "TCLU1111111", ._DepotID = 2}
+        Assert.True(clsTMS_Container.InsertTMS_Container(typContainer, typConnection))
+        Dim typManifest As New cls_TMS_Manifest With {.ID = 5, .FromDepotID = 2, .ToDepotID = 3, ._StatusNumeric = 1}
+        typManifest.ManifestContainers.Add(New cls_TMS_ManifestContainer With {.ContainerID = typContainer.ID, .ContainerNo = "TCLU1111111", .SealNo = "S1"})
+        Assert.True(clsTMS_ManifestContainer.SaveManifestContainers(typManifest, typConnection))
+        Dim lArrivedID As Long = CLng(Rows(typConnection, "SELECT [ID] FROM [Param] WHERE [Param] = 'CONTAINER_TRACKING_STATUS' AND [NumField1] = " & CInt(eTMSContainerStatus.Arrived)))
+
+        Assert.True(clsTMS_ManifestContainer.UpdateContainerTracking(lArrivedID, 5, typContainer.ID, typConnection, 3))
+        Assert.True(clsTMS_ManifestContainer.RemoveContainerFromManifest(typContainer.ID, 5, typConnection))
+
+        Assert.Equal(0, clsTMS_ManifestContainer.GetManifestContainers(5, typConnection).Tables(0).Rows.Count)
+        Assert.Equal(lArrivedID & "|3", Rows(typConnection, "SELECT [StatusID], [DepotID] FROM [TMS_ContainerTracking] WHERE [ManifestID] = 5"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PlanningRowsAreSavedMovedOnAndListedWithoutBackOrders()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')")
+        Dim lLineID As Long = Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID]) VALUES (@p0)", lConsignmentID)
+        Dim lBackOrderLineID As Long = Add(typConnection, "INSERT INTO [CustomerOrderLine] ([CustomerOrderID]) VALUES (@p0)", Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo]) VALUES ('SO100', '01')"))
+        Dim lBackOrderItemID As Long = Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [CustomerOrderLineID]) VALUES (@p0, @p1)", lLineID, lBackOrderLineID)
+        Dim lItemID As Long = Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID]) VALUES (@p0)", lLineID)
+        For Each lItem As Long In {lItemID, lBackOrderItemID}
+            Assert.True(clsConsignmentPlanning.InsertTMS_ConsignmentPlanning(New cls_TMS_ConsignmentPlanning With {.ConsignmentID = lConsignmentID, .CNItemLineID = lItem, .LocationReferenceID = 40, .InActualFlag = 1, .LastMovementDate = #3/2/2026 8:00#}, typConnection))
+        Next
+        Dim typRow As cls_TMS_ConsignmentPlanning = clsConsignmentPlanning.GetTMS_ConsignmentPlanning(" WHERE [CNItemLineID] = " & lItemID, typConnection)
+
+        typRow.OutActualFlag = 1
+        Assert.True(clsConsignmentPlanning.UpdateTMS_ConsignmentPlanning(typRow, typConnection))
+
+        Dim typRead As cls_TMS_ConsignmentPlanning = clsConsignmentPlanning.GetTMS_ConsignmentPlanning(typRow.ID, typConnection)
+        Assert.Equal("1|1|40", typRead.InActualFlag & "|" & typRead.OutActualFlag & "|" & typRead.LocationReferenceID)
+        ' The move is stamped with the time it is saved.
+        Assert.True(typRead.LastMovementDate > #3/2/2026 8:00#)
+        Dim sWhere As String = " WHERE [TMS_ConsignmentPlanning].[ConsignmentID] = " & lConsignmentID
+        Assert.Equal(2, clsConsignmentPlanning.GetConsignmentPlanning(sWhere, typConnection).Count)
+        Assert.Equal(lItemID, Assert.Single(clsConsignmentPlanning.GetConsignmentPlanning(sWhere, typConnection, True)).CNItemLineID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ChargeZoneCodeIsTakenOnce()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typZone As New cls_ChargeZone With {.Code = "MC", .Description = "Metro to country"}
+        Assert.True(clsChargeZone.InsertChargeZone(typZone, typConnection))
+        typZone.ID = typConnection.dbcConnector.Identity()
+
+        Assert.True(clsChargeZone.IsExist_ChargeZone("MC", typConnection))
+        Assert.False(clsChargeZone.IsExist_ChargeZone("MC", typConnection, typZone.ID))
+        Assert.False(clsChargeZone.IsExist_ChargeZone("CM", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ContainerTrackingEntryIsRecordedAndCorrected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lArrivedID As Long = CLng(Rows(typConnection, "SELECT [ID] FROM [Param] WHERE [Param] = 'CONTAINER_TRACKING_STATUS' AND [NumField1] = " & CInt(eTMSContainerStatus.Arrived)))
+        Assert.True(clsTMS_ContainerTracking.InsertTMS_ContainerTracking(New cls_TMS_ContainerTracking With {.ContainerID = 8, .StatusID = lArrivedID, .DepotID = 2, .ManifestID = 5, .ArrivedDate = #3/2/2026 10:00#}, typConnection))
+        Dim typEntry As cls_TMS_ContainerTracking = clsTMS_ContainerTracking.GetTMS_ContainerTracking(" WHERE [ContainerID] = 8", typConnection, True)
+
+        typEntry.DepotID = 3
+        typEntry.ArrivedDate = #3/2/2026 11:15#
+        Assert.True(clsTMS_ContainerTracking.UpdateTMS_ContainerTracking(typEntry, typConnection))
+
+        Dim typRead As cls_TMS_ContainerTracking = clsTMS_ContainerTracking.GetTMS_ContainerTracking(typEntry.ID, typConnection)
+        Assert.Equal("8|3|5", typRead.ContainerID & "|" & typRead.DepotID & "|" & typRead.ManifestID)
+        Assert.Equal(#3/2/2026 11:15#, typRead.ArrivedDate)
+        Assert.Equal(1, clsTMS_ContainerTracking.GetNoTrackingRecordsForContainer(8, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentsContainerLineIsSavedAndMovedToAnotherContainer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lContainers As Long() = {"TCLU1111111", "TCLU2222222"}.Select(Function(sNo) Add(typConnection, "INSERT INTO [TMS_Container] ([ContainerNo]) VALUES (@p0)", sNo)).ToArray()
+        Assert.True(clsConsignmentContainer.InsertTMS_ConsignmentContainer(New cls_TMS_ConsignmentContainer With {.ConsignmentID = 11, .ContainerID = lContainers(0), .DehireDueDate = #3/20/2026#}, typConnection))
+        Dim typLine As cls_TMS_ConsignmentContainer = clsConsignmentContainer.GetTMS_ConsignmentContainer(" WHERE [ConsignmentID] = 11", typConnection)
+        Assert.Equal("TCLU1111111", typLine._ContainerNo)
+
+        typLine.ContainerID = lContainers(1)
+        typLine.DehireDueDate = #3/24/2026#
+        Assert.True(clsConsignmentContainer.UpdateTMS_ConsignmentContainer(typLine, typConnection))
+
+        Dim typRead As cls_TMS_ConsignmentContainer = clsConsignmentContainer.GetTMS_ConsignmentContainer(typLine.ID, typConnection)
+        Assert.Equal("TCLU2222222", typRead._ContainerNo)
+        Assert.Equal(#3/24/2026#, typRead.DehireDueDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ContainersAreAtTheirFinalDepotOnlyWhenEachIsInAtItsReturnLocation()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLocation3 As Long = AddCode(typConnection, "TRACKING_LOCATION", "LOC3", 3)
+        Dim lLocation8 As Long = AddCode(typConnection, "TRACKING_LOCATION", "LOC8", 8)
+        ' A return type whose NumField1 is 1 is met at location 3, any other at location 8.
+        Dim lReturn1 As Long = TestDatabase.AddParam(typConnection, "RETURN_OFFSITE_TYPE", "YARD", 1)
+        Dim lReturn0 As Long = TestDatabase.AddParam(typConnection, "RETURN_OFFSITE_TYPE", "DEPOT", 0)
+        Dim sContainer As String = "INSERT INTO [TMS_ConsignmentContainer] ([ConsignmentID], [CNItemLineID], [ReturnOffsiteTypeID]) VALUES (11, @p0, @p1)"
+        Add(typConnection, sContainer, 101, lReturn1)
+        Add(typConnection, sContainer, 102, lReturn0)
+        Dim sIn As String = "INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [CNItemLineID], [LocationReferenceTypeID], [LocationReferenceID], [InActualFlag], [OutActualFlag]) VALUES (11, @p0, @p1, 40, 1, 0)"
+        Add(typConnection, sIn, 101, lLocation3)
+        Add(typConnection, sIn, 102, lLocation3)
+
+        Assert.False(clsCNItemLine.CheckAllContainersAtFinalLocation(11, 40, typConnection))
+        Dim lLastID As Long = Add(typConnection, sIn, 102, lLocation8)
+        Assert.True(clsCNItemLine.CheckAllContainersAtFinalLocation(11, 40, typConnection))
+        Assert.False(clsCNItemLine.CheckAllContainersAtFinalLocation(11, 41, typConnection))
+        ' A container that has left again is no longer there.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [TMS_ConsignmentPlanning] SET [OutActualFlag] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lLastID}}))
+        Assert.False(clsCNItemLine.CheckAllContainersAtFinalLocation(11, 40, typConnection))
+        Assert.True(clsCNItemLine.CheckAllContainersAtFinalLocation(12, 40, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
