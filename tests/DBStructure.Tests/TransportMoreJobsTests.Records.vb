@@ -320,4 +320,40 @@ Partial Public Class TransportMoreJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub RemittanceLineIsCorrectedToThePaidAmount()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTMS_ConsignmentBCTI.InsertTMS_ConsignmentBCTI(New cls_TMS_ConsignmentBCTI With {.DebtorID = 4, .BCTI_Reference = "RCTI-501", .BCTI_ProposedAmt = 180.5, .BCTI_PaymentAmt = 180.5, .BCTI_InvoiceDate = #3/1/2026#, .BCTI_FileDate = #3/3/2026#, .ConsignmentID = 30}, typConnection))
+        Dim typLine As cls_TMS_ConsignmentBCTI = clsTMS_ConsignmentBCTI.GetTMS_ConsignmentBCTI(" WHERE [BCTI_Reference] = 'RCTI-501'", typConnection)
+
+        typLine.BCTI_PaymentAmt = 170
+        typLine.BCTI_Reference = "RCTI-501A"
+        Assert.True(clsTMS_ConsignmentBCTI.UpdateTMS_ConsignmentBCTI(typLine, typConnection))
+
+        Dim typRead As cls_TMS_ConsignmentBCTI = Assert.Single(clsTMS_ConsignmentBCTI.GetTMS_ConsignmentBCTIList(" WHERE [ConsignmentID] = 30", typConnection))
+        Assert.Equal("RCTI-501A", typRead.BCTI_Reference)
+        Assert.Equal(170.0, typRead.BCTI_PaymentAmt)
+        Assert.Equal(180.5, typRead.BCTI_ProposedAmt)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentChangeIsMarkedSent()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [DebtorID]) VALUES ('CN000001', 7)")
+        Assert.True(clsTMS_ConsignmentChangeLog.InsertTMS_ConsignmentChangeLog(New cls_TMS_ConsignmentChangeLog With {.ConsignmentID = lConsignmentID, .DateUpdated = #3/10/2026 2:30:00 PM#, .NotSent = 1}, typConnection))
+        Dim typLog As cls_TMS_ConsignmentChangeLog = clsTMS_ConsignmentChangeLog.GetTMS_ConsignmentChangeLog(" WHERE CLG.[ConsignmentID] = " & lConsignmentID, typConnection)
+
+        typLog.NotSent = 0
+        typLog.DateSent = #3/10/2026 3:00:00 PM#
+        Assert.True(clsTMS_ConsignmentChangeLog.UpdateTMS_ConsignmentChangeLog(typLog, typConnection))
+
+        Dim typRead As cls_TMS_ConsignmentChangeLog = clsTMS_ConsignmentChangeLog.GetTMS_ConsignmentChangeLog(" WHERE CLG.[ConsignmentID] = " & lConsignmentID, typConnection)
+        Assert.Equal(typLog.ID, typRead.ID)
+        Assert.Equal(0, CInt(typRead.NotSent))
+        Assert.Equal(#3/10/2026 3:00:00 PM#, typRead.DateSent)
+        Assert.Equal(#3/10/2026 2:30:00 PM#, typRead.DateUpdated)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
