@@ -1,0 +1,131 @@
+Imports DBConnector
+
+''' <summary>Manufacturing's remaining jobs reached from their own public calls: shifts changed and placed in time, on the stand-in database.</summary>
+Public Class ManufacturingMoreJobsTests
+
+    ''' <summary>Saves a Monday to Friday shift and returns it as read back.</summary>
+    Private Shared Function SaveWeekdayShift(typConnection As clsConnectionVars, sCode As String, dtStart As Date, dtEnd As Date) As cls_Shift
+        Dim typShift As New cls_Shift With {.Code = sCode, .Name = sCode, .StartTime = dtStart, .EndTime = dtEnd, .BreakMinutes = 30, .Active = YesNoType.Yes,
+            .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes,
+            .SpanMidnightFlag = If(dtEnd.TimeOfDay < dtStart.TimeOfDay, YesNoType.Yes, YesNoType.No)}
+        Assert.True(clsShift.InsertShift(typShift, typConnection))
+        Return clsShift.GetShift(CLng(typConnection.dbcConnector.Identity), typConnection)
+    End Function
+
+    <Fact>
+    Public Sub ShiftIsChangedToWeekendsAndTheInactiveOneLeftOutOfTheList()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDay As cls_Shift = SaveWeekdayShift(typConnection, "DAY", #1/1/1900 8:00:00 AM#, #1/1/1900 4:30:00 PM#)
+        Dim typOld As cls_Shift = SaveWeekdayShift(typConnection, "OLD", #1/1/1900 9:00:00 AM#, #1/1/1900 5:00:00 PM#)
+        Assert.Equal("Monday to Friday", clsShift.DescribeShiftStartDaysOfWeek(typDay, typConnection))
+
+        ' Not yet in any schedule, so the change is written without asking.
+        Assert.False(clsShift.ExistShiftInSchedules(typDay.ID, typConnection))
+        typDay.MondayFlag = YesNoType.No : typDay.TuesdayFlag = YesNoType.No : typDay.WednesdayFlag = YesNoType.No : typDay.ThursdayFlag = YesNoType.No : typDay.FridayFlag = YesNoType.No
+        typDay.SaturdayFlag = YesNoType.Yes : typDay.SundayFlag = YesNoType.Yes
+        Assert.True(clsShift.UpdateShift(typDay, typConnection))
+        typOld.Active = YesNoType.No
+        Assert.True(clsShift.UpdateShift(typOld, typConnection))
+
+        Dim sdShifts As SortedDictionary(Of Long, cls_Shift) = clsShift.GetAllShifts(typConnection)
+        Assert.Equal({typDay.ID}, sdShifts.Keys.ToArray)
+        Assert.Equal("Weekends only", clsShift.DescribeShiftStartDaysOfWeek(sdShifts(typDay.ID), typConnection))
+        Assert.True(clsShift.DoesShiftRunOnDayOfWeek(sdShifts(typDay.ID), #1/9/2027#, typConnection))
+        Assert.False(clsShift.DoesShiftRunOnDayOfWeek(sdShifts(typDay.ID), #1/6/2027#, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub NightShiftPlacesATimeInTheRunThatHoldsIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typNight As cls_Shift = SaveWeekdayShift(typConnection, "NIGHT", #1/1/1900 10:00:00 PM#, #1/1/1900 6:00:00 AM#)
+
+        ' Its hours are taken on a dated copy, as the planner does.
+        Dim typDated As cls_Shift = typNight.Clone(typConnection)
+        clsShift.SetShiftActualStartFinishTimes(typDated, #1/5/2027#, typConnection)
+        Assert.Equal(7.5, clsShift.GetShiftWorkHours(typDated, typConnection))
+        ' Wednesday 03:00 belongs to Tuesday night's run; Tuesday 23:00 to its own night.
+        Assert.Equal(#1/5/2027 10:00:00 PM#, clsShift.GetShiftActualStartDateTime(typNight, #1/6/2027 3:00:00 AM#, typConnection))
+        Assert.Equal(#1/5/2027 10:00:00 PM#, clsShift.GetShiftActualStartDateTime(typNight, #1/5/2027 11:00:00 PM#, typConnection))
+        ' A date alone is the run's starting date.
+        Dim bWithin As Boolean = True
+        Assert.Equal(#1/8/2027 10:00:00 PM#, clsShift.GetShiftActualStartDateTime(typNight, #1/8/2027#, typConnection, bWithin, True))
+        Assert.False(bWithin)
+        ' Saturday finishes Friday night's run; on Sunday no run starts or finishes.
+        Assert.True(clsShift.DoesShiftRunOnDayOfWeek(typNight, #1/9/2027#, typConnection, True))
+        Assert.False(clsShift.DoesShiftRunOnDayOfWeek(typNight, #1/10/2027#, typConnection, True))
+        ' An early arrival is moved to the start, a late clock-off back to the end, within the allowed hours.
+        Dim bCoerced As Boolean
+        Assert.Equal(#1/5/2027 10:00:00 PM#, clsShift.CoerceIntoShiftTime(typNight, #1/5/2027 9:30:00 PM#, 1, 2, typConnection, bCoerced))
+        Assert.True(bCoerced)
+        Assert.Equal(#1/6/2027 6:00:00 AM#, clsShift.CoerceIntoShiftTime(typNight, #1/6/2027 7:00:00 AM#, 1, 2, typConnection, bCoerced))
+        Assert.True(bCoerced)
+        Assert.Equal(#1/6/2027 9:00:00 AM#, clsShift.CoerceIntoShiftTime(typNight, #1/6/2027 9:00:00 AM#, 1, 2, typConnection, bCoerced))
+        Assert.False(bCoerced)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProcedureIsCopiedAsTheNextIssueAndTheDefaultMovedBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+        Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, FormulaTests.SeedProduct(typConnection, "SOLVENT"), 0D)
+        Dim lProductType As Long = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.Product, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim typFirst As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2, .Notes = "Mix in the big tank"}
+        typFirst.ProcedureLines = {New cls_FML_ProcedureLine With {.LineNumber = 1, .LineTypeID = lProductType, .ProductID = lResin, .Quantity = 60}}
+        Assert.True(clsProcedure.InsertFML_Procedure(typFirst, typConnection))
+        Assert.Equal(2, clsProcedure.GetLargestIssue(New cls_FML_Procedure With {.FormulaID = typFormula.ID}, typConnection))
+
+        ' Copied from the first, the second issue is the formula's default, with the first one's lines.
+        Assert.True(clsProcedure.CopyProcedure(New cls_FML_Formula With {.ID = typFormula.ID, ._ExistProcedureID = typFirst.ID}, typConnection))
+        Dim typCopy As cls_FML_Procedure = clsProcedure.GetFML_Procedure(" WHERE [FormulaID] = " & typFormula.ID & " AND [IssueNo] = 2", typConnection)
+        Assert.Equal(YesNoType.Yes, typCopy.DefaultEntry)
+        Assert.Equal("Mix in the big tank", typCopy.Notes)
+        Assert.Equal({"RESIN"}, clsProcedureLine.GetProcedureLinesStruct(typCopy.ID, typConnection).Select(Function(l) l._ReferenceCode).ToArray)
+
+        ' The first, no longer the default, is switched off with new notes, then back on and made the default again.
+        Dim typOld As cls_FML_Procedure = clsProcedure.GetFML_Procedure(typFirst.ID, typConnection)
+        typOld.DefaultEntry = YesNoType.No : typOld.Active = YesNoType.No : typOld.Notes = "Retired"
+        Assert.True(clsProcedure.UpdateFML_Procedure(typOld, typConnection))
+        Assert.Equal(YesNoType.No, clsProcedure.GetFML_Procedure(typFirst.ID, typConnection).Active)
+        Assert.True(clsProcedure.SetProcedureActiveFlag(typFirst.ID, typFormula.ID, 0, True, typConnection))
+        Assert.True(clsProcedure.MakeProcedureDefault(typFirst.ID, typFormula.ID, typConnection))
+        Try
+            Dim typDefault As cls_FML_Procedure = clsProcedure.GetFML_Procedure_Cached("WHERE FormulaID = " & typFormula.ID & " AND DefaultEntry = 1", typConnection, False)
+            Assert.Equal(typFirst.ID, typDefault.ID)
+            Assert.Equal("Retired", typDefault.Notes)
+            Assert.Equal(YesNoType.No, clsProcedure.GetFML_Procedure(typCopy.ID, typConnection).DefaultEntry)
+        Finally
+            clsProcedure.ClearProcedureCache(typConnection)
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BillOfMaterialsVersionIsMadeDefaultSwitchedOffAndFoundForItsProduct()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = FormulaTests.SeedProduct(typConnection, "TABLE"), lChair As Long = FormulaTests.SeedProduct(typConnection, "CHAIR")
+        Dim typFirst As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        Assert.True(clsBOM.InsertMFG_BOM(typFirst, typConnection))
+        Dim typSecond As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        Assert.True(clsBOM.InsertMFG_BOM(typSecond, typConnection))
+        Assert.Equal(3, clsBOM.GetLargestVersion(New cls_MFG_BOM With {.ProductID = lTable}, typConnection))
+        Assert.Equal(typSecond.ID, clsBOM.GetLatestBOMID(lTable, typConnection))
+
+        ' The first version is made the default again and the second switched off.
+        Assert.True(clsBOM.MakeBOMDefault(typFirst.ID, lTable, typConnection))
+        Assert.True(clsBOM.SetBOMActiveFlag(typSecond.ID, lTable, 0, False, typConnection))
+        Assert.Equal(typFirst.ID, clsBOM.GetLatestBOMID(lTable, typConnection))
+        Assert.Equal(typSecond.ID, clsBOM.GetLatestBOMID(lTable, typConnection, False))
+        ' Choosing the product loads its default; an active BOM already loaded stays; the switched-off one has no later version.
+        Assert.Equal(typFirst.ID, clsBOM.GetActiveBOMID_Version(0, lTable, typConnection))
+        Assert.Equal(typFirst.ID, clsBOM.GetActiveBOMID_Version(typFirst.ID, lTable, typConnection))
+        Assert.Equal(0L, clsBOM.GetActiveBOMID_Version(typSecond.ID, lTable, typConnection))
+        ' The name belongs to the table; another product may not take it.
+        Assert.Equal("TABLE", clsBOM.GetBOMName(typFirst.ID, typConnection))
+        Assert.False(clsBOM.IsExistMFG_BOM("TABLE", lTable, 0, typConnection))
+        Assert.True(clsBOM.IsExistMFG_BOM("TABLE", lChair, 0, typConnection))
+        Assert.False(clsBOM.hasBOMBeenUsed(typFirst.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+End Class
