@@ -68,4 +68,137 @@ Public Class FleetMoreJobsTests
         Assert.Equal(0, dbc.GetDataSet("SELECT [ID] FROM [DWZ_Builder_View] WHERE [DWZBuilderID] = " & typBuilder.ID).Tables(0).Rows.Count)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+
+    <Fact>
+    Public Sub ManifestsOdometerIsKeptAsOneReadingOfItsVehicle()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Reading types keep their number in NumField1; 4 is a manifest's reading.
+        TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANIFEST", 4)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T01', 'ABC123')"))
+        Dim lFleetID As Long = typConnection.dbcConnector.Identity
+        Dim typManifest As New cls_TMS_Manifest With {.ID = 77, .FleetID = lFleetID, .EstStartDateTime = #3/1/2027 6:00:00 AM#, .StartOdometer = 50000}
+
+        ' Started: the start reading is kept, dated on the planned start.
+        Assert.True(clsOdometerReading.UpdateTMS_OdometerReading_FromManifest(typManifest, typConnection))
+        Dim typStart As cls_TMS_OdometerReading = clsOdometerReading.GetTMS_OdometerReading("WHERE ReferenceID = 77", typConnection)
+        Assert.Equal(50000, typStart.IndicatedOdomKms)
+        Assert.Equal(#3/1/2027#, typStart.ReadDate)
+        Assert.Equal(50000L, clsFleet.GetFleet(lFleetID, typConnection).OdometerActual)
+
+        ' Finished a day later: the same reading takes the finish odometer and date, and the vehicle follows.
+        typManifest.FinishOdometer = 50420
+        typManifest.ActFinishDateTime = #3/2/2027 5:00:00 PM#
+        Assert.True(clsOdometerReading.UpdateTMS_OdometerReading_FromManifest(typManifest, typConnection))
+        Dim typFinish As cls_TMS_OdometerReading = clsOdometerReading.GetTMS_OdometerReading("WHERE ReferenceID = 77", typConnection)
+        Assert.Equal(typStart.ID, typFinish.ID)
+        Assert.Equal(50420, typFinish.IndicatedOdomKms)
+        Assert.Equal(#3/2/2027#, typFinish.ReadDate)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [TMS_OdometerReading] WHERE [ReferenceID] = 77").Tables(0).Rows.Count)
+        Assert.Equal(50420L, clsFleet.GetFleet(lFleetID, typConnection).OdometerActual)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CorrectedFuelFillMovesItsOwnDistanceAndTheNextFillsOn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "FLEET", "Fleet", "FleetNo", "T")
+        TestDatabase.AddAutoNumber(typConnection, "FUEL_TRANSACTION", "TMS_FuelTransaction", "TransNumber", "F")
+        Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
+        TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "FUEL", 3)
+        Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
+        Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
+        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "ENTERED", 1)
+        Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "CANCELLED", 2)
+        Dim typFirst As New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(1), .IndicatedOdomKms = 1500, .ActualOdomKms = 1500, .Litres = 50, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}
+        Assert.True(clsFuelTransaction.InsertTMS_FuelTransaction(typFirst, typConnection))
+        Dim typSecond As New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(2), .IndicatedOdomKms = 2000, .ActualOdomKms = 2000, .Litres = 40, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}
+        Assert.True(clsFuelTransaction.InsertTMS_FuelTransaction(typSecond, typConnection))
+
+        ' The first fill was read 100 km short, so the second ran only 400 km since it.
+        Dim typEdit As cls_TMS_FuelTransaction = clsFuelTransaction.GetTMS_FuelTransaction(typFirst.ID, typConnection)
+        typEdit.IndicatedOdomKms = 1600
+        typEdit.ActualOdomKms = 1600
+        typEdit._CancelledStatusID = lCancelledID
+        Assert.True(clsFuelTransaction.UpdateTMS_FuelTransaction(typEdit, typConnection))
+
+        Assert.Equal(1600, clsFuelTransaction.GetTMS_FuelTransaction(typFirst.ID, typConnection).IndicatedOdomKms)
+        Assert.Equal(400, clsFuelTransaction.GetTMS_FuelTransaction(typSecond.ID, typConnection).DistanceTravelled)
+        Assert.Equal(1600, clsOdometerReading.GetTMS_OdometerReading("WHERE ReferenceID = " & typFirst.ID & " AND FleetID = " & typFleet.ID, typConnection).IndicatedOdomKms)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TripPlanMovesOnByStatusAndAStartedOneIsNotCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDriverID As Long
+        Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
+        Dim lProposedID As Long = CLng(clsTripPlanStatusVar.GetValue(eTripPlanStatus.Proposed, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim lInTransitID As Long = CLng(clsTripPlanStatusVar.GetValue(eTripPlanStatus.InTransit, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim typPlan As New cls_TMS_TripPlan With {.DriverID = lDriverID, .TimeZoneID = lTimeZoneID, ._DriverTimeZoneID = lTimeZoneID, .EstStartDateTime = #3/2/2026 6:00:00 AM#, .EstFinishDateTime = #3/2/2026 6:00:00 PM#, .StatusID = lProposedID}
+        typPlan.PlanLines.Add(New cls_TMS_TripPlanEstLine With {.LineTime = #3/2/2026 6:00:00 AM#, .Location = "Depot"})
+        Assert.True(clsTripPlan.InsertTMS_TripPlan(typPlan, typConnection))
+
+        ' Set off: the plan moves from proposed to in transit, and the truck's first stop is logged.
+        Assert.True(clsTripPlan.UpdateTripPlanStatus(typPlan.ID, lProposedID, eTripPlanStatus.InTransit, typConnection))
+        Assert.Equal(lInTransitID, clsTripPlan.GetTMS_TripPlan(typPlan.ID, typConnection, True).StatusID)
+        Assert.True(clsTripPlanActLine.SaveTripPlanActLines(New List(Of cls_TMS_TripPlanActLine) From {New cls_TMS_TripPlanActLine With {.TripPlanID = typPlan.ID, .LineTime = #3/2/2026 6:15:00 AM#, .Location = "Depot"}}, lTimeZoneID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' Once under way it can no longer be cancelled, nor changed from a status it no longer has; it is completed directly.
+        Assert.False(clsTripPlan.UpdateTripPlanStatus(typPlan.ID, lInTransitID, eTripPlanStatus.Cancelled, typConnection))
+        Assert.False(clsTripPlan.UpdateTripPlanStatus(typPlan.ID, lProposedID, eTripPlanStatus.Completed, typConnection))
+        Dim arrHistory() As String = typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, arrHistory.Length)
+        Assert.EndsWith("clsTripPlan_2", arrHistory(0))
+        Assert.EndsWith("clsTripPlan_3", arrHistory(1))
+        Assert.True(clsTripPlan.UpdateStatus(typPlan.ID, eTripPlanStatus.Completed, typConnection))
+        Assert.Equal(CLng(clsTripPlanStatusVar.GetValue(eTripPlanStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID)), clsTripPlan.GetTMS_TripPlan(typPlan.ID, typConnection, True).StatusID)
+    End Sub
+
+    <Fact>
+    Public Sub GpsJobIsUpdatedReopenedAndFlaggedWhenItsConsignmentChanges()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dtRecent As Date = Now.AddHours(-1)
+        dtRecent = dtRecent.AddTicks(-(dtRecent.Ticks Mod TimeSpan.TicksPerSecond))
+        Dim typGPS As New cls_TMS_GPSConsignment With {.GPSConsignmentID = "CN000001", .GPSUnitID = "UNIT-7", .GPSStatus = "Started", .GPSJobFound = 1,
+                                                      .GPSDateTime = dtRecent, .ICSConsignmentID = 5, .ICSManifestID = 12, .ICSTrackingID = 40, .ICSGPSSystemID = 2}
+        Assert.True(clsGPSConsignment.InsertTMS_GPSConsignment(typGPS, typConnection))
+        Dim typOld As New cls_TMS_GPSConsignment With {.GPSConsignmentID = "CN000002", .GPSUnitID = "UNIT-7", .GPSJobFound = 1,
+                                                      .GPSDateTime = Today.AddDays(-3), .ICSConsignmentID = 5, .ICSManifestID = 12, .ICSTrackingID = 41, .ICSGPSSystemID = 2}
+        Assert.True(clsGPSConsignment.InsertTMS_GPSConsignment(typOld, typConnection))
+        clsGPSConsignment.SetGPSAsProcessed(12, "manifest", typConnection)
+
+        ' The GPS system reports the job complete on another unit.
+        Dim typRead As cls_TMS_GPSConsignment = clsGPSConsignment.GetTMS_GPSConsignment(" WHERE [GPSConsignmentID] = 'CN000001'", typConnection)
+        typRead.GPSStatus = "Complete"
+        typRead.GPSUnitID = "UNIT-9"
+        Assert.True(clsGPSConsignment.UpdateTMS_GPSConsignment(typRead, typConnection, "GPS"))
+        ' The manifest's jobs are to be sent again, and the consignment's recent job is flagged as changed.
+        clsGPSConsignment.SetGPSNotProcessed(12, 0, "manifest", typConnection)
+        clsGPSConsignment.SetGPSChanged(5, typConnection)
+
+        Dim typAgain As cls_TMS_GPSConsignment = clsGPSConsignment.GetTMS_GPSConsignment(typRead.ID, typConnection)
+        Assert.Equal("Complete", typAgain.GPSStatus)
+        Assert.Equal("UNIT-9", typAgain.GPSUnitID)
+        Assert.Equal(0, typAgain.Processed)
+        Assert.Equal("change", typAgain.ICSGPSRequest)
+        Dim typStale As cls_TMS_GPSConsignment = clsGPSConsignment.GetTMS_GPSConsignment(" WHERE [GPSConsignmentID] = 'CN000002'", typConnection)
+        Assert.Equal(0, typStale.Processed)
+        Assert.Equal("", typStale.ICSGPSRequest)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DeliveryIsPutWorkingDaysAheadOnTheCyclesWeekdays()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' With no delivery cycle set up, two days on.
+        Assert.Equal(#3/8/2026#, clsDeliveryRun.GetAdvanceWorkingDay(#3/6/2026#, 3, typConnection))
+        Assert.True(clsDelivCycleSetup.InsertTMS_DelivCycleSetup(New cls_TMS_DelivCycleSetup With {.StartDate = #3/2/2026#, .NumCycleWeeks = 1,
+            .Monday_Valid = YesNoType.Yes, .Tuesday_Valid = YesNoType.Yes, .Wednesday_Valid = YesNoType.Yes, .Thursday_Valid = YesNoType.Yes, .Friday_valid = YesNoType.Yes}, typConnection))
+
+        ' From Friday, two working days skip the weekend to Tuesday.
+        Assert.Equal(#3/10/2026#, clsDeliveryRun.GetAdvanceWorkingDay(#3/6/2026#, 2, typConnection))
+        Assert.Equal(#3/6/2026#, clsDeliveryRun.GetAdvanceWorkingDay(#3/6/2026#, 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 End Class

@@ -128,4 +128,75 @@ Public Class ManufacturingMoreJobsTests
         Assert.False(clsBOM.hasBOMBeenUsed(typFirst.ID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+
+    <Fact>
+    Public Sub ProductionUnitIsScheduledUnderAUniqueVINAndCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = FormulaTests.SeedProduct(typConnection, "TABLE")
+        Dim typUnit As New cls_MFG_ProductionSchedule With {.ScheduleDate = #1/4/2027#, .VIN = "6T9000101", .ProductID = lTable, .RunNumber = "R1", .OnLineDate = #1/5/2027#, .OffLineDate = #1/7/2027#,
+            .OnLineSequence = 1, .AssemblyOrder = 1, .ProductionLineID = 3}
+        Assert.True(clsMFG_ProductionSchedule.InsertMFG_ProductionSchedule(typUnit, typConnection))
+        Dim typRead As cls_MFG_ProductionSchedule = clsMFG_ProductionSchedule.GetMFG_ProductionSchedule(" WHERE [VIN] = '6T9000101'", typConnection)
+        Assert.True(typRead.ID > 0)
+
+        ' The VIN is taken by this unit alone.
+        Assert.True(clsMFG_ProductionSchedule.IsExist_MFG_ProductionSchedule("6T9000101", typConnection))
+        Assert.False(clsMFG_ProductionSchedule.IsExist_MFG_ProductionSchedule("6T9000101", typConnection, typRead.ID))
+        ' Moved back a day, then cancelled: its VIN is free again.
+        typRead.OnLineDate = #1/6/2027#
+        typRead.IsCancelled = 1
+        Assert.True(clsMFG_ProductionSchedule.UpdateMFG_ProductionSchedule(typRead, typConnection))
+        Dim typAgain As cls_MFG_ProductionSchedule = clsMFG_ProductionSchedule.GetMFG_ProductionSchedule(typRead.ID, typConnection)
+        Assert.Equal(#1/6/2027#, typAgain.OnLineDate)
+        Assert.Equal("R1", typAgain.RunNumber)
+        Assert.Equal(lTable, typAgain.ProductID)
+        Assert.False(clsMFG_ProductionSchedule.IsExist_MFG_ProductionSchedule("6T9000101", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ActiveWorkCentresAreListedWithTheirPreferredShifts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDay As cls_Shift = SaveWeekdayShift(typConnection, "DAY", #1/1/1900 8:00:00 AM#, #1/1/1900 4:30:00 PM#)
+        Dim typMixing As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 7.5, .Active = YesNoType.Yes}
+        typMixing.PreferredShifts.Add(New cls_MFG_WorkCentreShift With {.ShiftID = typDay.ID, .Preference = 1})
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typMixing, typConnection))
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(New cls_MFG_WorkCentre With {.Code = "OLD", .Description = "Old mill", .Active = YesNoType.No}, typConnection))
+
+        Dim typCentre As cls_MFG_WorkCentre = Assert.Single(clsWorkCentre.GetMFG_AllWorkCentres(" WHERE Active = 1 ", typConnection))
+        Assert.Equal("MIX1", typCentre.Code)
+        Assert.Equal(typDay.ID, Assert.Single(typCentre.PreferredShifts).ShiftID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProductsLabTestIsSwappedForAnother()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+        Dim lViscosityTestID As Long = TestDatabase.AddParam(typConnection, "QAPL", "VISC", 0)
+        Dim lColourTestID As Long = TestDatabase.AddParam(typConnection, "QAPL", "COLOUR", 0)
+        Assert.True(clsQA_ProductLabTest.InsertQA_ProductLabTest(New cls_QA_ProductLabTest With {.ProductID = lResin, .LabTestID = lViscosityTestID}, typConnection))
+
+        Dim typTest As cls_QA_ProductLabTest = clsQA_ProductLabTest.GetQA_ProductLabTest(" WHERE [ProductID] = " & lResin, typConnection)
+        typTest.LabTestID = lColourTestID
+        Assert.True(clsQA_ProductLabTest.UpdateQA_ProductLabTest(typTest, typConnection))
+
+        Assert.Equal(lColourTestID, clsQA_ProductLabTest.GetQA_ProductLabTest(typTest.ID, typConnection).LabTestID)
+        Assert.Equal("COLOUR", Assert.Single(clsQA_ProductLabTest.GetProductLabTestDetail(lResin, typConnection).Tables(0).Rows.Cast(Of DataRow))("Code").ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ChassisIsInStockOnlyUnderTheInStockStatus()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInStockID As Long = TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "INSTOCK", eChassisStatus.InStock)
+        Dim lOnOrderID As Long = TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "ONORDER", eChassisStatus.OnOrder)
+        Assert.True(clsMFGChassis.InsertMFG_Chassis(New cls_MFG_Chassis With {.Code = "CH-001", .Description = "Tandem chassis", .Active = 1, .StatusID = lInStockID}, typConnection))
+        Assert.True(clsMFGChassis.InsertMFG_Chassis(New cls_MFG_Chassis With {.Code = "CH-002", .Description = "Single axle", .Active = 1, .StatusID = lOnOrderID}, typConnection))
+
+        Assert.True(clsMFGChassis.IsChassisInStock("CH-001", typConnection))
+        Assert.False(clsMFGChassis.IsChassisInStock("CH-002", typConnection))
+        Assert.False(clsMFGChassis.IsChassisInStock("CH-404", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 End Class
