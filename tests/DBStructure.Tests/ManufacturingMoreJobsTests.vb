@@ -199,4 +199,103 @@ Public Class ManufacturingMoreJobsTests
         Assert.False(clsMFGChassis.IsChassisInStock("CH-404", typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+
+    <Fact>
+    Public Sub QuestionSetIsChangedFreelyUntilAnsweredThenOnlyOnceConfirmed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLids As New cls_QA_Question With {.Code = "LIDS", .Question = "LIDS?", .AnswerType = 1, .AnswerRequiredFlag = YesNoType.Yes}
+        Assert.True(clsQA_Question.InsertQA_Question(typLids, typConnection))
+        Dim typLabels As New cls_QA_Question With {.Code = "LABELS", .Question = "LABELS?", .AnswerType = 1, .AnswerRequiredFlag = YesNoType.Yes}
+        Assert.True(clsQA_Question.InsertQA_Question(typLabels, typConnection))
+        Dim typOther As New cls_QA_QuestionSet With {.Code = "START", .Description = "Start of shift", .ReferenceTypeID = eQA_ReferenceType.WorkCentreShiftStart, .IsDefaultForType = True}
+        Assert.True(clsQA_QuestionSet.InsertQA_QuestionSet(typOther, typConnection))
+        Dim typSet As New cls_QA_QuestionSet With {.Code = "START2", .Description = "Start of shift, long", .ReferenceTypeID = eQA_ReferenceType.WorkCentreShiftStart}
+        typSet.Lines.Add(New cls_QA_QuestionSetLine With {.LineNo = 1, .QuestionID = typLids.ID})
+        typSet.Lines.Add(New cls_QA_QuestionSetLine With {.LineNo = 2, .QuestionID = typLabels.ID})
+        Assert.True(clsQA_QuestionSet.InsertQA_QuestionSet(typSet, typConnection))
+
+        ' Not yet used, so it is changed without asking: the labels question goes and it becomes the type's default.
+        Dim typEdit As cls_QA_QuestionSet = clsQA_QuestionSet.GetQA_QuestionSet(typSet.ID, typConnection)
+        Assert.True(clsQA_QuestionSet.QuestionSetUsedAllowChanges(typEdit, typConnection))
+        typEdit.Description = "Start of shift"
+        typEdit.IsDefaultForType = True
+        ' The set's screen hands over the questions left in its grid.
+        typEdit.Lines = New List(Of cls_QA_QuestionSetLine) From {New cls_QA_QuestionSetLine With {.LineNo = 1, .QuestionID = typLids.ID}}
+        Assert.True(clsQA_QuestionSet.UpdateQA_QuestionSet(typEdit, typConnection))
+        Assert.Equal({"LIDS?"}, clsQA_QuestionSet.GetQA_QuestionSetQuestions(typSet.ID, typConnection).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Question").ToString).ToArray)
+        Assert.True(clsQA_QuestionSet.GetQA_QuestionSet(typSet.ID, typConnection).IsDefaultForType)
+        Assert.False(clsQA_QuestionSet.GetQA_QuestionSet(typOther.ID, typConnection).IsDefaultForType)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' Once a batch card's answers use it, a change is asked about first, naming where it is used.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_QAAnswer] ([QuestionSetID], [BatchCardID]) VALUES (@SetID, 5)", New Hashtable From {{"@SetID", typSet.ID}}))
+        Assert.True(clsQA_QuestionSet.QuestionSetUsedAllowChanges(typEdit, typConnection))
+        Assert.Contains("clsQA_QuestionSet_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.Contains("Quality Assurance Answers", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub MasterBatchAndItsCardsMoveToAnotherStatusAndStartDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+
+        Assert.True(clsMasterBatch.ChangeStatus(typMaster.ID, eMasterBatchStatus.Scheduled, typConnection))
+        Assert.True(clsMasterBatch.ChangeStatusOnSubBatchCards(typMaster.ID, eBatchCardStatus.Updated, typConnection))
+        Assert.True(clsMasterBatch.ChangeSchedDateOnSubBatchCards(typMaster, #2/8/2027#, typConnection))
+
+        Assert.Equal(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Scheduled, ManageParameters.ReturnTypes.NumField1), clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection).StatusID)
+        Assert.Equal(#2/8/2027#, clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection).ScheduleStartDate)
+        Dim dtCards As DataTable = dbc.GetDataSet("SELECT [StatusID], [ScheduledDate], [ScheduledEndDate] FROM [FML_BatchCard] WHERE [MasterBatchID] = " & typMaster.ID).Tables(0)
+        Assert.Equal(2, dtCards.Rows.Count)
+        Dim lUpdatedID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Updated, typConnection, ManageParameters.ReturnTypes.ID))
+        Assert.All(dtCards.Rows.Cast(Of DataRow), Sub(r)
+                                                      Assert.Equal(lUpdatedID, CLng(r("StatusID")))
+                                                      Assert.Equal(#2/8/2027#, CDate(r("ScheduledDate")))
+                                                      Assert.Equal(#2/8/2027#, CDate(r("ScheduledEndDate")))
+                                                  End Sub)
+        ' Nothing is made yet; a completion of one card counts, a reversed one does not.
+        Assert.False(clsMasterBatch.AnyChildrenHaveCompletions(typMaster.ID, typConnection))
+        Dim lCardID As Long = CLng(dbc.GetDataSet("SELECT MIN([ID]) FROM [FML_BatchCard] WHERE [MasterBatchID] = " & typMaster.ID).Tables(0).Rows(0)(0))
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ActualQty], [IsReversed]) VALUES (@CardID, 50, 1)", New Hashtable From {{"@CardID", lCardID}}))
+        Assert.False(clsMasterBatch.AnyChildrenHaveCompletions(typMaster.ID, typConnection))
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ActualQty], [IsReversed]) VALUES (@CardID, 50, 0)", New Hashtable From {{"@CardID", lCardID}}))
+        Assert.True(clsMasterBatch.AnyChildrenHaveCompletions(typMaster.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BillOfMaterialsSavedAgainTakesItsNewComponentsAndACopyOfAChosenRouting()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = FormulaTests.SeedProduct(typConnection, "TABLE"), lLeg As Long = FormulaTests.SeedProduct(typConnection, "LEG"), lSteelLeg As Long = FormulaTests.SeedProduct(typConnection, "STEELLEG")
+        Dim typFirst As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typFirst.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True},
+                              New cls_MFG_BOMProcess With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lLeg, .Quantity = 4, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typFirst, typConnection))
+        Dim typRouting As New cls_MFG_RoutingDetail With {.BOMID = typFirst.ID, .BatchSize = 1, .BudgetHours = 3, .Notes = "Cut, then fix"}
+        typRouting.OperationLines = {New cls_MFG_RoutingOperation With {.OperationNo = 10, .OperationDesc = "Cut the legs", .ProductID = lLeg, .Quantity = 4, .FabricationHours = 1}}
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typRouting, typConnection))
+        Dim typSecond As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        Assert.True(clsBOM.InsertMFG_BOM(typSecond, typConnection))
+        Assert.Equal(1, clsRoutingDetail.GetLargestIssue(New cls_MFG_RoutingDetail With {.BOMID = typSecond.ID}, typConnection))
+
+        ' The second version is saved with steel legs, taking a copy of the first one's routing.
+        Dim typEdit As cls_MFG_BOM = clsBOM.GetBOMHeader(typSecond.ID, typConnection)
+        typEdit.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True},
+                             New cls_MFG_BOMProcess With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lSteelLeg, .Quantity = 4, ._IsNew = True}}
+        typEdit._CopyRouting = True
+        typEdit._ExistRoutingID = typRouting.ID
+        Assert.True(clsBOM.UpdateMFG_BOM(typEdit, False, typConnection))
+
+        Assert.Contains(lSteelLeg, clsBOMProcess.GetBOMProcesses(typSecond.ID, typConnection).Select(Function(p) p.ProductID))
+        Dim typCopy As cls_MFG_RoutingDetail = clsRoutingDetail.GetMFG_RoutingDetail(" WHERE [BOMID] = " & typSecond.ID, typConnection)
+        Assert.Equal("Cut, then fix", typCopy.Notes)
+        Assert.Equal(1, typCopy.IssueNo)
+        Assert.Equal({"Cut the legs"}, clsRoutingDetail.GetMFG_RoutingDetail(typCopy.ID, typConnection).OperationLines.Select(Function(o) o.OperationDesc).ToArray)
+        Assert.Equal(2, clsRoutingDetail.GetLargestIssue(New cls_MFG_RoutingDetail With {.BOMID = typSecond.ID}, typConnection))
+        Assert.Equal(1, clsBOM.GetBOMHeader(typSecond.ID, typConnection).DefaultEntry)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 End Class

@@ -13,7 +13,7 @@ Public Class MasterBatchTests
     ''' A master batch of 300 PAINT in two batch cards of 200 and 100, numbered M0001 and B0001..,
     ''' entered (or forecast), made by the PAINT formula's procedure on work centre MIX1; sets lResin.
     ''' </summary>
-    Private Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long, Optional lShiftID As Long = 0, Optional bForecast As Boolean = False) As cls_FML_MasterBatch
+    Friend Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long, Optional lShiftID As Long = 0, Optional bForecast As Boolean = False) As cls_FML_MasterBatch
         TestDatabase.AddAutoNumber(typConnection, "MASTER_BATCH", "FML_MasterBatch", "BatchNumber", "M")
         TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
