@@ -10678,19 +10678,19 @@ CREATE TABLE [FML_QCIntervalRecordLine] (
     [t23] NVARCHAR(255) NULL
 )
 GO
--- Batch card statuses (clsBatchCardStatusVar, BATCH_CARD_STATUS) and master batch statuses (MASTER_BATCH_STATUS): NumField1 holds eBatchCardStatus / eMasterBatchStatus.
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('BATCH_CARD_STATUS', 'ENTERED', 'Entered', 1),
-    ('BATCH_CARD_STATUS', 'COMPLETED', 'Completed', 2), ('BATCH_CARD_STATUS', 'INPROGRESS', 'In progress', 3),
-    ('BATCH_CARD_STATUS', 'FORECAST', 'Forecast', 4), ('BATCH_CARD_STATUS', 'UPDATED', 'Updated', 5),
-    ('BATCH_CARD_STATUS', 'PROPOSED', 'Proposed', 6), ('BATCH_CARD_STATUS', 'FORECASTPROP', 'Forecast proposed', 7),
-    ('BATCH_CARD_STATUS', 'SETUP', 'Setup', 8), ('BATCH_CARD_STATUS', 'CONFIRMED', 'Confirmed', 9),
-    ('BATCH_CARD_STATUS', 'CANCELLED', 'Cancelled', -1)
+-- Batch card statuses (clsBatchCardStatusVar, BATCH_CARD_STATUS) and master batch statuses (MASTER_BATCH_STATUS): NumField1 and Value hold eBatchCardStatus / eMasterBatchStatus.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('BATCH_CARD_STATUS', 'ENTERED', 'Entered', 1, '1'),
+    ('BATCH_CARD_STATUS', 'COMPLETED', 'Completed', 2, '2'), ('BATCH_CARD_STATUS', 'INPROGRESS', 'In progress', 3, '3'),
+    ('BATCH_CARD_STATUS', 'FORECAST', 'Forecast', 4, '4'), ('BATCH_CARD_STATUS', 'UPDATED', 'Updated', 5, '5'),
+    ('BATCH_CARD_STATUS', 'PROPOSED', 'Proposed', 6, '6'), ('BATCH_CARD_STATUS', 'FORECASTPROP', 'Forecast proposed', 7, '7'),
+    ('BATCH_CARD_STATUS', 'SETUP', 'Setup', 8, '8'), ('BATCH_CARD_STATUS', 'CONFIRMED', 'Confirmed', 9, '9'),
+    ('BATCH_CARD_STATUS', 'CANCELLED', 'Cancelled', -1, '-1')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MASTER_BATCH_STATUS', 'PROPFCST', 'Proposed forecast', 1),
-    ('MASTER_BATCH_STATUS', 'FORECAST', 'Forecast', 2), ('MASTER_BATCH_STATUS', 'SCHEDULED', 'Scheduled', 3),
-    ('MASTER_BATCH_STATUS', 'INPROGRESS', 'In progress', 4), ('MASTER_BATCH_STATUS', 'COMPLETED', 'Completed', 5),
-    ('MASTER_BATCH_STATUS', 'CANCELLED', 'Cancelled', 6), ('MASTER_BATCH_STATUS', 'CHILDWIP', 'Child work in progress', 7),
-    ('MASTER_BATCH_STATUS', 'ENTERED', 'Entered', 8)
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('MASTER_BATCH_STATUS', 'PROPFCST', 'Proposed forecast', 1, '1'),
+    ('MASTER_BATCH_STATUS', 'FORECAST', 'Forecast', 2, '2'), ('MASTER_BATCH_STATUS', 'SCHEDULED', 'Scheduled', 3, '3'),
+    ('MASTER_BATCH_STATUS', 'INPROGRESS', 'In progress', 4, '4'), ('MASTER_BATCH_STATUS', 'COMPLETED', 'Completed', 5, '5'),
+    ('MASTER_BATCH_STATUS', 'CANCELLED', 'Cancelled', 6, '6'), ('MASTER_BATCH_STATUS', 'CHILDWIP', 'Child work in progress', 7, '7'),
+    ('MASTER_BATCH_STATUS', 'ENTERED', 'Entered', 8, '8')
 GO
 -- Cost updates: the costs a product's update may take (MFG_COST_UPDATE_GROUPS, NumField1 holds eMFGCostUpdateGroup) and the
 -- client preference group of its defaults (DEFAULT_METHOD, DRILL_DOWN, SHOW_...).
@@ -10701,9 +10701,9 @@ INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES
 GO
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'DEFAULT_METHOD', 'The costs a cost update takes by default')
 GO
--- MFG pick job statuses (clsPickJobStatusVar, MFG_PICK_JOB_STATUS): NumField1 holds eBatchPickJobStatus.
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MFG_PICK_JOB_STATUS', 'PICKGEN', 'Pick generated', 1),
-    ('MFG_PICK_JOB_STATUS', 'ISSUED', 'Issued', 2), ('MFG_PICK_JOB_STATUS', 'COMPLETED', 'Completed', 3)
+-- MFG pick job statuses (clsPickJobStatusVar, MFG_PICK_JOB_STATUS): NumField1 and Value hold eBatchPickJobStatus.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('MFG_PICK_JOB_STATUS', 'PICKGEN', 'Pick generated', 1, '1'),
+    ('MFG_PICK_JOB_STATUS', 'ISSUED', 'Issued', 2, '2'), ('MFG_PICK_JOB_STATUS', 'COMPLETED', 'Completed', 3, '3')
 GO
 -- The kinds of procedure line (clsProcedureLineTypeVar): NumField1 holds eProcedureLineType.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PROCEDURE_LINE_TYPE', 'PROD', 'Product', 1),

@@ -298,4 +298,56 @@ Public Class ManufacturingMoreJobsTests
         Assert.Equal(1, clsBOM.GetBOMHeader(typSecond.ID, typConnection).DefaultEntry)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+
+    <Fact>
+    Public Sub GeneratedPickJobIsTheJobsActiveOneAndItsQuantityChangedWithoutIssuing()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
+        Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = MfgJobTests.SeedProduct(typConnection, "FRAME"), lTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Dim typPick As New cls_MFG_PickJob With {.JobID = typJob.ID, ._JobNumber = typJob.JobNumber, .WarehouseID = 3, .PickDate = #3/2/2027#, .PickQty = 10,
+                                              .StatusID = CLng(clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection))}
+        typPick.PickJobLines.Add(New cls_MFG_PickJobLine With {.LineNumber = "1", .ProductID = lTube, .Quantity = 40, .SOHQuantity = 40})
+        Dim clsPick As New clsPickJob(typConnection)
+        Assert.True(clsPick.InsertMFG_PickJob(typPick, False, False, typConnection))
+
+        Assert.True(clsPick.JobHasActivePickJob(typJob.ID, typConnection))
+        Assert.False(clsPick.JobHasActivePickJob(typJob.ID + 1, typConnection))
+
+        ' Only 30 tubes are to be picked after all; saved without issuing any stock.
+        Dim typEdit As cls_MFG_PickJob = clsPick.GetMFG_PickJob(typPick.ID)
+        Assert.True(clsPickJobLine.PopulatePickJobLines(typEdit, typConnection))
+        typEdit.PickJobLines(0).Quantity = 30
+        typEdit.PickQty = 8
+        Assert.True(clsPick.UpdateMFG_PickJob(typEdit, False, False, typConnection))
+
+        Dim typRead As cls_MFG_PickJob = clsPick.GetMFG_PickJob(typPick.ID)
+        Assert.Equal(8D, CDec(typRead.PickQty))
+        Assert.True(clsPickJobLine.PopulatePickJobLines(typRead, typConnection))
+        Assert.Equal(30.0, Assert.Single(typRead.PickJobLines).Quantity)
+        Assert.True(clsPick.JobHasActivePickJob(typJob.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CalendarYearIsCheckedForOverlapOnItsLineAndRenamedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsMFGProductionLineYear.InsertMFG_ProductionLineYear(New cls_MFG_ProductionLineYear With {.Name = "2027", .StartDate = #1/4/2027#, .EndDate = #12/31/2027#, .NoOfPeriods = 1, .ProductionLineID = 5, .Active = 1, .RevisionNumber = 1}, typConnection))
+        Dim typYear As cls_MFG_ProductionLineYear = Assert.Single(clsMFGProductionLineYear.GetMFG_ProductionLineYearList(" WHERE [ProductionLineID] = 5", typConnection))
+
+        ' A year running into it on the same line overlaps it; the next year, another line's year and the year itself do not.
+        Assert.Equal(typYear.ID, clsMFGProductionLineYear.CheckOverLapID(New cls_MFG_ProductionLineYear With {.StartDate = #7/1/2027#, .EndDate = #6/30/2028#, .ProductionLineID = 5}, typConnection))
+        Assert.Equal(0L, clsMFGProductionLineYear.CheckOverLapID(New cls_MFG_ProductionLineYear With {.StartDate = #1/1/2028#, .EndDate = #12/31/2028#, .ProductionLineID = 5}, typConnection))
+        Assert.Equal(0L, clsMFGProductionLineYear.CheckOverLapID(New cls_MFG_ProductionLineYear With {.StartDate = #7/1/2027#, .EndDate = #6/30/2028#, .ProductionLineID = 6}, typConnection))
+        Assert.Equal(0L, clsMFGProductionLineYear.CheckOverLapID(typYear, typConnection))
+
+        typYear.Name = "FY2027"
+        Assert.True(clsMFGProductionLineYear.UpdateMFG_ProductionLineYear(typYear, typConnection))
+        Dim typRead As cls_MFG_ProductionLineYear = clsMFGProductionLineYear.GetMFG_ProductionLineYear(typYear.ID, typConnection)
+        Assert.Equal("FY2027", typRead.Name)
+        Assert.Equal(#12/31/2027#, typRead.EndDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 End Class
