@@ -490,7 +490,7 @@ Public Class clsPOSGroup
             Dim sSQL As String = ""
 
             ' The query joins POSGroupScreen, so a group with no screen link is not found here.
-            sSQL = GetSQL_POSGroup(typConnection, " WHERE [Name] = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND [ID] <> " & lExceptID)
+            sSQL = GetSQL_POSGroup(typConnection, " WHERE [PG].[Name] = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND [PG].[ID] <> " & lExceptID)
 
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
 

@@ -1,0 +1,104 @@
+''' <summary>The rest of the orders jobs of round 4: the point-of-sale name checks, a receipt paid with a voucher, graded reserved quantities and recently ordered products, on the stand-in database.</summary>
+Partial Public Class OrderJobsTests
+
+    <Fact>
+    Public Sub PointOfSaleNamesInUseAreFoundExceptOnTheirOwnRecord()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typGroup As New cls_POSGroup(typConnection) With {.Name = "Till", .Description = "Till keys", .POSScreenID = 3}
+        typGroup.Save()
+        Dim typLabel As New cls_POSLabel(typConnection) With {.POSGroupID = typGroup.ID, .Name = "lblTotal"}
+        Dim typImage As New cls_POSImage(typConnection) With {.POSGroupID = typGroup.ID, .Name = "imgLogo"}
+        Dim typTextbox As New cls_POSTextbox(typConnection) With {.POSGroupID = typGroup.ID, .Name = "txtBarcode"}
+        Dim typTreeList As New cls_POSTreeList(typConnection) With {.POSGroupID = typGroup.ID, .Name = "tlProducts"}
+        For Each typControl As Object In {typLabel, typImage, typTextbox, typTreeList}
+            typControl.Save()
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Employee] ([EmployeeNo], [Name]) VALUES ('E1', 'Dana')"))
+        Dim lEmployeeID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo]) VALUES ('SO000044', '00')"))
+        Dim typParked As New cls_POSParkedSalesOrder With {.MachineName = "TILL-1", .EmployeeID = lEmployeeID, .SalesOrderID = typConnection.dbcConnector.Identity, .ParkedDateTime = New Date(2026, 8, 3)}
+        Assert.True(clsPOSParkedSalesOrder.InsertPOSParkedSalesOrder(typParked, typConnection))
+        Dim lParkedID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [POSParkedSalesOrder]").Tables(0).Rows(0)(0))
+
+        ' Each name is found, and not when it is the record being saved.
+        Assert.Equal({True, False, True, False, True, False, True, False, True, False, True, False, False},
+                     {clsPOSGroup.IsExist_POSGroup("Till", typConnection), _
+                      clsPOSGroup.IsExist_POSGroup("Till", typConnection, typGroup.ID), _
+                      clsPOSLabel.IsExist_POSLabel("lblTotal", typConnection), _
+                      clsPOSLabel.IsExist_POSLabel("lblTotal", typConnection, typLabel.ID), _
+                      clsPOSImage.IsExist_POSImage("imgLogo", typConnection), _
+                      clsPOSImage.IsExist_POSImage("imgLogo", typConnection, typImage.ID), _
+                      clsPOSTextbox.IsExist_POSTextbox("txtBarcode", typConnection), _
+                      clsPOSTextbox.IsExist_POSTextbox("txtBarcode", typConnection, typTextbox.ID), _
+                      clsPOSTreeList.IsExist_POSTreeList("tlProducts", typConnection), _
+                      clsPOSTreeList.IsExist_POSTreeList("tlProducts", typConnection, typTreeList.ID), _
+                      clsPOSParkedSalesOrder.IsExist_POSParkedSalesOrder("TILL-1", typConnection), _
+                      clsPOSParkedSalesOrder.IsExist_POSParkedSalesOrder("TILL-1", typConnection, lParkedID), _
+                      clsPOSLabel.IsExist_POSLabel("lblNone", typConnection)})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CommittedReceiptPaidWithAVoucherSpendsItsValue()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
+        Dim typVoucher As New cls_Vouchers With {.VoucherNo = "V300", .VoucherValue = 150, .RemainingValue = 150, .IssueDate = #3/1/2026#, .ExpiryDate = #3/1/2027#, .Active = DBConnector.YesNoType.Yes}
+        Assert.True(clsVouchers.InsertVouchers(typVoucher, typConnection))
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 110, .PaymentReference = "V300", .ExchangeRate = 1, .BatchReferenceNo = "", .VoucherID = typVoucher.ID}
+        typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 110,
+                              ._DebtorID = lDebtorID, ._OpeningBalance = 110, ._OriginalAmount = 110, ._OriginalDate = #3/10/2026#, ._DueDate = #4/9/2026#}}
+
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceipt.GetSQL_InsertCashReceipt(typReceipt, True, lPeriodID, typConnection)))
+
+        ' The voucher gives up what the receipt took, recorded as a payment of the receipt.
+        Dim lReceiptID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CashReceiptsHeader]").Rows(0)("ID"))
+        Dim typTxn As cls_VoucherTxn = clsVoucherTxn.GetVoucherTxn(" WHERE [VoucherID] = " & typVoucher.ID & " AND [TxnType] = " & CInt(eVoucherTxnType.Payment), typConnection)
+        Assert.Equal(lReceiptID, typTxn.TxnTypeID)
+        Assert.Equal(-110, typTxn.TxnValue, 2)
+        Assert.Equal(#3/20/2026#, typTxn.TxnDate)
+        Assert.Equal(40, clsVouchers.GetVouchers(typVoucher.ID, typConnection).RemainingValue, 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub GradedReservedQuantityCountsTheGradesBatchesOnOrdersNotYetDespatched()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lAllocatedID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Allocated)
+        Dim lDespatchedID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Despatched)
+        ' Product 31 of principal 3 in warehouse 4: grade 2 batches of 6 and 4 on an allocated order, 9 of grade 5 on it, 7 on a despatched order.
+        For Each objOrder In {New With {.StatusID = lAllocatedID, .GradeID = 2, .Qty = 6D}, New With {.StatusID = lAllocatedID, .GradeID = 2, .Qty = 4D},
+                              New With {.StatusID = lAllocatedID, .GradeID = 5, .Qty = 9D}, New With {.StatusID = lDespatchedID, .GradeID = 2, .Qty = 7D}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [CustomerOrder] ([OperationalStatusID], [WarehouseID], [PrincipalID]) VALUES (@StatusID, 4, 3)", New Hashtable From {{"@StatusID", objOrder.StatusID}}))
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [CustomerOrderLine] ([CustomerOrderID], [ProductID]) VALUES (@OrderID, 31)", New Hashtable From {{"@OrderID", typConnection.dbcConnector.Identity}}))
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [CustomerOrderBatchDetail] ([CustomerOrderLineID], [GradeID], [SOHQtyAllocated]) VALUES (@LineID, @GradeID, @Qty)",
+                                                           New Hashtable From {{"@LineID", typConnection.dbcConnector.Identity}, {"@GradeID", objOrder.GradeID}, {"@Qty", objOrder.Qty}}))
+        Next
+
+        Assert.Equal(10D, clsCustomerOrderLine.GetGradedReservedQty(typConnection, 4, 3, 31, 2))
+        Assert.Equal(0D, clsCustomerOrderLine.GetGradedReservedQty(typConnection, 4, 3, 31, 8))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProductsOfSavedSalesOrdersAreListedOnceAsRecentlyOrderedUntilRemoved()
+        Dim lCartonID, lEnteredID As Long
+        Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
+        For Each iCartons In {5, 2}
+            Assert.StartsWith("SO", clsSalesOrder.InsertSalesOrder(SalesOrderTests.NewSalesOrder(lEnteredID, lCartonID, iCartons), False, False, False, False, typConnection))
+        Next
+
+        Assert.Equal({31L}, clsRecentOrderedProd.GetRecentlyOrderedProducts(4, typConnection).Select(Function(p) p.ProductID).ToArray())
+        Assert.Empty(clsRecentOrderedProd.GetRecentlyOrderedProducts(5, typConnection))
+        Assert.True(clsRecentOrderedProd.DeleteProducts(New List(Of Long) From {31}, 4, typConnection))
+        Assert.Empty(clsRecentOrderedProd.GetRecentlyOrderedProducts(4, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
