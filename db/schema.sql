@@ -5064,6 +5064,7 @@ CREATE TABLE [MFG_JobExtMovement] (
     [OffsiteQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [ProcessedQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [SurplusQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [TotalCosts] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [DateRequired] DATETIME NULL
 )
 GO

@@ -1,4 +1,4 @@
-''' <summary>The rest of the orders jobs of round 4: the point-of-sale name checks, a receipt paid with a voucher, graded reserved quantities and recently ordered products, on the stand-in database.</summary>
+''' <summary>The rest of the orders jobs of round 4: the point-of-sale name checks, a receipt paid with a voucher, graded reserved quantities, recently ordered products and a purchase order for an outside movement of a job, on the stand-in database.</summary>
 Partial Public Class OrderJobsTests
 
     <Fact>
@@ -98,6 +98,45 @@ Partial Public Class OrderJobsTests
         Assert.Empty(clsRecentOrderedProd.GetRecentlyOrderedProducts(5, typConnection))
         Assert.True(clsRecentOrderedProd.DeleteProducts(New List(Of Long) From {31}, 4, typConnection))
         Assert.Empty(clsRecentOrderedProd.GetRecentlyOrderedProducts(4, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderForAnOutsideMovementCarriesItsQuantityAndCostToTheJob()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        PurchasingTests.SeedOrderNumbering(typConnection)
+        Dim lProductID As Long
+        Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
+        Insert(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (0, @ProductID, 1, 24)", New Hashtable From {{"@ProductID", lProductID}})
+        ' A job operation of 10 sent out for processing.
+        Dim lOperationID As Long = Insert(typConnection, "INSERT INTO [MFG_JobOperation] ([Quantity]) VALUES (10)", New Hashtable)
+        Dim lMovementID As Long = Insert(typConnection, "INSERT INTO [MFG_JobExtMovement] ([OperationID], [ReadyQty]) VALUES (@OperationID, 10)", New Hashtable From {{"@OperationID", lOperationID}})
+        Dim typOrder As cls_PurchaseOrder = PurchasingTests.NewOrder(typConnection, lProductID, lUOMID)
+        typOrder.ExtMovementFlag = DBConnector.YesNoType.Yes
+        typOrder.PurchaseOrderLines(0).JobExtMovementID = lMovementID
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        Dim sMovement As String = "SELECT [OffsiteQty], [ProcessedQty], [TotalCosts] FROM [MFG_JobExtMovement] WHERE [ID] = " & lMovementID
+        Dim sOperation As String = "SELECT [ProcessUnitCost], [ProcessTotalCost] FROM [MFG_JobOperation] WHERE [ID] = " & lOperationID
+        ' While the order is entered its 3 are off site, and the operation is costed at the order's 2.50.
+        Assert.Equal({3D, 0D, 0D}, typConnection.dbcConnector.GetDataTable(sMovement).Rows(0).ItemArray.Select(Function(o) CDec(o)).ToArray())
+        Assert.Equal({2.5D, 25D}, typConnection.dbcConnector.GetDataTable(sOperation).Rows(0).ItemArray.Select(Function(o) CDec(o)).ToArray())
+
+        ' Received at 30.00 for the 3: processed, and the operation costed from what was received.
+        typOrder._OrigStatusID = typOrder.StatusID
+        typOrder.StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection))
+        typOrder._IsReceipt = True
+        typOrder.ReceiptDate = Today
+        With typOrder.PurchaseOrderLines(0)
+            .UnitCost = 30
+            .LineExtendedCost = 90
+            .LocalExtendedCost = 90
+            .QtyReceived = 3
+        End With
+        typOrder.SubTotal = 90
+        typOrder.LocalSubTotal = 90
+        Assert.True(clsPurchaseOrder.UpdatePurchaseOrder(typOrder, False, typConnection))
+        Assert.Equal({0D, 3D, 90D}, typConnection.dbcConnector.GetDataTable(sMovement).Rows(0).ItemArray.Select(Function(o) CDec(o)).ToArray())
+        Assert.Equal({30D, 300D}, typConnection.dbcConnector.GetDataTable(sOperation).Rows(0).ItemArray.Select(Function(o) CDec(o)).ToArray())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
