@@ -419,10 +419,6 @@ Public Class SharedClassJobsTests
     <Fact>
     Public Sub ASignedPdfIsKeptOnTheServerAsTheProofOfDeliveryAndAConsignmentCanBeMarkedAsHavingNone()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        ' The consignment statuses are kept for the whole process from the first database asked; this test's NOPOD row is its own.
-        Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
-        GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags).SetValue(Nothing, Nothing)
-        GetType(clsConsignmentStatusVar).GetField("_bInitialised", eFlags).SetValue(Nothing, False)
         Dim clsServer As New FileServerStandIn
         typConnection.chlHandler.ServerInterface = clsServer
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
