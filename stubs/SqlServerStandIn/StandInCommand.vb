@@ -1,7 +1,8 @@
 ' Stands in for System.Data.SqlClient.SqlCommand: runs a T-SQL batch on SQLite, statement by statement
 ' (DECLARE, SET @v = ..., INSERT, SELECT ..., IF ... ELSE ..., WHILE, cursors), with the T-SQL variables handed to SQLite
 ' as parameters, and SQLite answering each IF's condition; the rows of each SELECT are a table of the result. EXEC of a procedure of the database runs its
-' body (TSqlRoutines) in the batch, and CallFunction runs a scalar function's body for TSQL_CALL.
+' body (TSqlRoutines) in the batch, and CallFunction runs a scalar function's body for TSQL_CALL. An unqualified [column] in a
+' join's ON clause is read against the tables joined so far, as SQL Server reads it (QualifyOnColumns).
 
 Public Class StandInCommand
     Inherits DbCommand
@@ -122,7 +123,131 @@ Public Class StandInCommand
                 cmd.Parameters.Add(New SqliteParameter(kv.Key, kv.Value))
             Next
         End If
+        cmd.CommandText = QualifyOnColumns(sSql, cmd)
         Return cmd
+    End Function
+
+    ''' <summary>
+    ''' SQL Server reads an unqualified [column] in a join's ON clause against the tables joined so far; SQLite against every
+    ''' table of the FROM (ambiguous column name). Such a [column] that exactly one table joined so far has is qualified with it.
+    ''' </summary>
+    Private Function QualifyOnColumns(sSql As String, cmd As SqliteCommand) As String
+        If sSql.IndexOf("JOIN", StringComparison.OrdinalIgnoreCase) < 0 OrElse sSql.IndexOf(" ON ", StringComparison.OrdinalIgnoreCase) < 0 Then Return sSql
+        Dim lst = TSqlBatch.Tokenize(sSql)
+        Dim bChanged As Boolean = False
+        ' Each source: its alias, its table (or Nothing) and its derived SELECT (or Nothing), per SELECT level.
+        Dim lstSources As New List(Of String())
+        Dim bOn As Boolean = False
+        Dim stkLevels As New Stack(Of Tuple(Of List(Of String()), Boolean))
+        Dim dicColumns As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
+        For i As Integer = 0 To lst.Count - 1
+            Dim tok = lst(i)
+            If tok.IsSymbol("(") Then
+                stkLevels.Push(Tuple.Create(lstSources, bOn))
+                Dim iIn = TSqlBatch.NextSignificant(lst, i)
+                If iIn >= 0 AndAlso lst(iIn).IsWord("SELECT", "WITH") Then
+                    lstSources = New List(Of String())
+                    bOn = False
+                End If
+            ElseIf tok.IsSymbol(")") Then
+                If stkLevels.Count > 0 Then
+                    Dim tpl = stkLevels.Pop()
+                    lstSources = tpl.Item1
+                    bOn = tpl.Item2
+                End If
+            ElseIf tok.IsWord("FROM", "JOIN") Then
+                bOn = False
+                Dim j = TSqlBatch.NextSignificant(lst, i)
+                If j < 0 Then Continue For
+                Dim sTable As String = Nothing
+                Dim sDerived As String = Nothing
+                Dim iLast As Integer = j
+                If lst(j).IsSymbol("(") Then
+                    iLast = TSqlBatch.MatchingParen(lst, j)
+                    sDerived = TSqlBatch.Join(lst, j + 1, iLast - 1)
+                ElseIf lst(j).Kind = TokenKind.Name OrElse lst(j).Kind = TokenKind.Word Then
+                    While TSqlBatch.NextSignificant(lst, iLast) >= 0 AndAlso lst(TSqlBatch.NextSignificant(lst, iLast)).IsSymbol(".")
+                        iLast = TSqlBatch.NextSignificant(lst, TSqlBatch.NextSignificant(lst, iLast))
+                    End While
+                    sTable = lst(iLast).Text
+                Else
+                    Continue For
+                End If
+                Dim sAlias As String = sTable
+                Dim iAlias = TSqlBatch.NextSignificant(lst, iLast)
+                If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = TSqlBatch.NextSignificant(lst, iAlias)
+                If iAlias >= 0 AndAlso (lst(iAlias).Kind = TokenKind.Name OrElse (lst(iAlias).Kind = TokenKind.Word AndAlso
+                        Not lst(iAlias).IsWord("ON", "LEFT", "RIGHT", "INNER", "OUTER", "CROSS", "FULL", "JOIN", "WHERE", "GROUP", "ORDER", "HAVING", "UNION", "LIMIT", "EXCEPT", "INTERSECT", "WINDOW", "USING", "NATURAL"))) Then
+                    sAlias = lst(iAlias).Text
+                End If
+                If sAlias IsNot Nothing Then lstSources.Add({sAlias, sTable, sDerived})
+            ElseIf tok.IsWord("ON") Then
+                bOn = True
+            ElseIf tok.IsWord("WHERE", "GROUP", "ORDER", "HAVING", "UNION", "LIMIT", "SELECT") Then
+                bOn = False
+            ElseIf bOn AndAlso tok.Kind = TokenKind.Name Then
+                Dim iBefore = TSqlBatch.PrevSignificant(lst, i)
+                Dim iAfter = TSqlBatch.NextSignificant(lst, i)
+                If (iBefore >= 0 AndAlso lst(iBefore).IsSymbol(".")) OrElse (iAfter >= 0 AndAlso (lst(iAfter).IsSymbol(".") OrElse lst(iAfter).IsSymbol("("))) Then Continue For
+                Dim sColumn As String = TSqlRoutines.PlainName(tok.Text)
+                Dim sOwner As String = Nothing
+                Dim iOwners As Integer = 0
+                For Each asSource In lstSources
+                    Dim hsColumns = SourceColumns(asSource, cmd, dicColumns)
+                    ' A source whose columns can't be read: SQLite's own reading stands.
+                    If hsColumns Is Nothing Then
+                        iOwners = 2
+                        Exit For
+                    End If
+                    If hsColumns.Contains(sColumn) Then
+                        iOwners += 1
+                        sOwner = asSource(0)
+                    End If
+                Next
+                If iOwners = 1 Then
+                    lst(i) = New Token(TokenKind.Name, sOwner & "." & tok.Text)
+                    bChanged = True
+                End If
+            End If
+        Next
+        Return If(bChanged, TSqlBatch.Join(lst, 0, lst.Count - 1), sSql)
+    End Function
+
+    ''' <summary>The column names of a FROM's source (a table or view, or a derived SELECT); Nothing where SQLite can't say.</summary>
+    Private Function SourceColumns(asSource As String(), cmd As SqliteCommand, dicColumns As Dictionary(Of String, HashSet(Of String))) As HashSet(Of String)
+        Dim sKey As String = If(asSource(1), "(" & asSource(2))
+        Dim hsColumns As HashSet(Of String) = Nothing
+        If dicColumns.TryGetValue(sKey, hsColumns) Then Return hsColumns
+        hsColumns = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Try
+            Using cmdProbe = cmd.Connection.CreateCommand()
+                cmdProbe.Transaction = cmd.Transaction
+                If asSource(1) IsNot Nothing Then
+                    cmdProbe.CommandText = "SELECT name FROM pragma_table_info(@__source)"
+                    cmdProbe.Parameters.AddWithValue("@__source", TSqlRoutines.PlainName(asSource(1)))
+                    Using rdr = cmdProbe.ExecuteReader()
+                        While rdr.Read()
+                            hsColumns.Add(rdr.GetString(0))
+                        End While
+                    End Using
+                    If hsColumns.Count = 0 Then hsColumns = Nothing
+                Else
+                    cmdProbe.CommandText = "SELECT * FROM (" & asSource(2) & ") LIMIT 0"
+                    For Each prm As SqliteParameter In cmd.Parameters
+                        cmdProbe.Parameters.Add(New SqliteParameter(prm.ParameterName, prm.Value))
+                    Next
+                    Using rdr = cmdProbe.ExecuteReader()
+                        For k As Integer = 0 To rdr.FieldCount - 1
+                            hsColumns.Add(rdr.GetName(k))
+                        Next
+                    End Using
+                End If
+            End Using
+        Catch ex As SqliteException
+            hsColumns = Nothing
+        End Try
+        dicColumns(sKey) = hsColumns
+        Return hsColumns
     End Function
 
     ''' <summary>Runs each statement in turn; the rows of each SELECT become a table of the result.</summary>

@@ -214,4 +214,21 @@ Public Class StandInTests2
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>An ON clause's unqualified [LanguageID] is the one table's joined so far (SQL Server), though Param_ML, joined later, has it too.</summary>
+    <Fact>
+    Public Sub JournalLineGridReadsTheLinesOfItsJournal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lExpenseID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
+        Dim lAccruedID As Long = LedgerTests.AddGLAccount(typConnection, "2200")
+        Assert.True(clsJournalDetail.InsertFMS_JournalDetail(New cls_FMS_JournalDetail With {.JournalHeaderID = 5, .JournalLineNo = 1, .GL_AccountID = lExpenseID, .Amount = 200, .Description = "Expense"}, typConnection))
+        Assert.True(clsJournalDetail.InsertFMS_JournalDetail(New cls_FMS_JournalDetail With {.JournalHeaderID = 5, .JournalLineNo = 2, .GL_AccountID = lAccruedID, .Amount = -200, .Description = "Accrued"}, typConnection))
+        Dim dtvLines As DataView = clsJournalDetail.GetJournalDetail_Dataview(5, typConnection)
+        Assert.NotNull(dtvLines)
+        Assert.Equal(2, dtvLines.Count)
+        Assert.Equal("Expense", CStr(dtvLines(0)("Description")))
+        Assert.Equal(200D, CDec(dtvLines(0)("Debit")))
+        Assert.Equal(200D, CDec(dtvLines(1)("Credit")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
