@@ -201,4 +201,43 @@ Public Class FleetMoreJobsTests
         Assert.Equal(#3/6/2026#, clsDeliveryRun.GetAdvanceWorkingDay(#3/6/2026#, 0, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
+
+    <Fact>
+    Public Sub TripPlanBreachSavedOnItsLineIsShownWithItsReasonAndPeriod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDriverID As Long
+        Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
+        Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
+        Dim lReasonID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "Over maximum work hours", eFatigueReason.OverMaxWorkHours)
+        Dim lDestinationID As Long = TestDatabase.AddParam(typConnection, "TRIP_PLAN_BREAK_TYPE", "Destination", eTripPlanBreakType.Destination)
+        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
+        Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
+        ' Fourteen hours' driving from 06:00 to the destination at 20:00, with no break.
+        Dim typPlan As New cls_TMS_TripPlan With {.DriverID = lDriverID, .TimeZoneID = lTimeZoneID, ._DriverTimeZoneID = lTimeZoneID, .EstStartDateTime = #3/2/2026 6:00:00 AM#, .EstFinishDateTime = #3/2/2026 8:00:00 PM#,
+            .StatusID = CLng(clsTripPlanStatusVar.GetValue(eTripPlanStatus.Proposed, typConnection, ManageParameters.ReturnTypes.ID))}
+        typPlan.PlanLines.Add(New cls_TMS_TripPlanEstLine With {.LineTime = #3/2/2026 6:00:00 AM#, .Location = "Depot", .CompliesFlag = 1, .CompCompliesFlag = 1})
+        typPlan.PlanLines.Add(New cls_TMS_TripPlanEstLine With {.LineTime = #3/2/2026 8:00:00 PM#, .Location = "Rockhampton", .BreakTypeID = lDestinationID, .CompliesFlag = 1, .CompCompliesFlag = 1})
+        Assert.True(clsTripPlan.InsertTMS_TripPlan(typPlan, typConnection))
+
+        Dim typResult As clsFatigueProcessor.ValidationResults = New clsFatigueProcessor().ValidateTripPlanLines(lDriverID, False, clsTripPlanEstLine.GetTripPlanEstLines(typPlan.ID, lTimeZoneID, typConnection), eFatigueScheme.STD, lTimeZoneID, lTimeZoneID, typPlan.ID, typConnection)
+        Assert.False(typResult.ValidResult)
+        Assert.Equal(eFatigueReason.OverMaxWorkHours, typResult.BreachReason)
+        ' The breach is kept on the plan's last line, as the plan is saved again.
+        With typPlan.PlanLines(1)
+            .CompliesFlag = 0
+            .ReasonID = lReasonID
+            .RuleID = typResult.RuleID
+            .BreachTime = typResult.BreachTime
+        End With
+        Assert.True(clsTripPlan.UpdateTMS_TripPlan(typPlan, typConnection))
+
+        Dim dtvLines As DataView = clsTripPlanEstLine.GetTripPlanEstLines(typPlan.ID, lTimeZoneID, typConnection)
+        Assert.Equal("Yes", dtvLines(0)("ComplyDesc"))
+        Assert.Equal("", dtvLines(0)("ReasonDesc"))
+        Assert.Equal("No", dtvLines(1)("ComplyDesc"))
+        Assert.Equal("Over maximum work hours", dtvLines(1)("ReasonDesc"))
+        Assert.Equal(24D, dtvLines(1)("TimePeriod"))
+        Assert.Equal("Destination", dtvLines(1)("BreakTypeDesc"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 End Class
