@@ -438,15 +438,12 @@ Public Class SharedClassJobsTests
             File.Delete(sPdf)
         End Try
         ' The status IDs are kept for the process: this database's are read afresh and not left behind.
-        Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
         Try
-            GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags).SetValue(Nothing, Nothing)
-            GetType(clsConsignmentStatusVar).GetField("_bInitialised", eFlags).SetValue(Nothing, False)
+            TransportJobsTests.ClearStatusLists()
             Assert.True(clsPOD.SetConsignmentToNoPOD(lConsignmentID, typConnection))
             Assert.Equal(lNoPodID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [PhysicalStatusID] FROM [TMS_Consignment]").Rows(0)(0)))
         Finally
-            GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags).SetValue(Nothing, Nothing)
-            GetType(clsConsignmentStatusVar).GetField("_bInitialised", eFlags).SetValue(Nothing, False)
+            TransportJobsTests.ClearStatusLists()
         End Try
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

@@ -286,12 +286,7 @@ Public Class TransportJobsMoreTests
     Public Sub UndoneConsolidationCancelsTheParentAndFreesItsChildren()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The consignment statuses are kept for the whole process; they are read afresh from this database, and dropped after.
-        Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
-        Dim actClear As Action = Sub()
-                                     GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags).SetValue(Nothing, Nothing)
-                                     GetType(clsConsignmentStatusVar).GetField("_bInitialised", eFlags).SetValue(Nothing, False)
-                                 End Sub
-        actClear()
+        TransportJobsTests.ClearStatusLists()
         Try
             Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
             Dim lFinCancelledID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "CANCELLED", eConsignFinStatus.Cancelled)
@@ -318,7 +313,7 @@ Public Class TransportJobsMoreTests
             Assert.EndsWith(" clsConsolidatedConsignmentFunction_2", typConnection.chlHandler.GetMessageHistory().TrimEnd())
             Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbNewLine}, StringSplitOptions.RemoveEmptyEntries))
         Finally
-            actClear()
+            TransportJobsTests.ClearStatusLists()
         End Try
     End Sub
 

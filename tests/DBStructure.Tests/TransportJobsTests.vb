@@ -216,7 +216,7 @@ Public Class TransportJobsTests
     End Sub
 
     ''' <summary>Drops the status lists that these classes keep for the whole process (loaded once from the first database asked).</summary>
-    Private Shared Sub ClearStatusLists()
+    Friend Shared Sub ClearStatusLists()
         Dim eFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
         For Each oField In {GetType(clsConsignCreditStatusVar).GetField("_dtvView", eFlags), GetType(clsConsignmentFinancialStatusVar).GetField("dtvDataview", eFlags),
                             GetType(clsConsignmentStatusVar).GetField("dtvDataview", eFlags), GetType(clsRouteTypeVar).GetField("_dtvView", eFlags),
