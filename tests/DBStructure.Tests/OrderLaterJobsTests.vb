@@ -1,0 +1,152 @@
+''' <summary>Orders and point of sale, later jobs (round 5): till, voucher, loyalty, POS set-up, postcode and gathered-request records edited, on the stand-in database.</summary>
+Public Class OrderLaterJobsTests
+
+    <Fact>
+    Public Sub TillVoucherAndLoyaltyRecordsEditedAreReadBackChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTill As cls_Till = clsTill.GetTill(TillTests.AddTill(typConnection, "T1"), typConnection)
+        typTill.Description = "Back counter"
+        Assert.True(clsTill.UpdateTill(typTill, typConnection))
+        Assert.True(clsTillTransaction.InsertTillTransaction(New cls_TillTransaction With {.TillID = typTill.ID, .TillRegisterID = 3, .TransactionType = 2, .TenderType = 2, .Amount = 40, .TxnDateTime = New Date(2026, 8, 3, 9, 5, 0)}, False, typConnection))
+        Dim typTxn As cls_TillTransaction = clsTillTransaction.GetTillTransaction(" WHERE [TillID] = " & typTill.ID, typConnection)
+        typTxn.Amount = 45
+        Assert.True(clsTillTransaction.UpdateTillTransaction(typTxn, typConnection))
+        Dim typVoucher As New cls_Vouchers With {.VoucherNo = "V100", .VoucherValue = 50, .IssueDate = New Date(2026, 8, 1), .ExpiryDate = New Date(2027, 8, 1), .Active = DBConnector.YesNoType.No}
+        Assert.True(clsVouchers.InsertVouchers(typVoucher, typConnection))
+        typVoucher = clsVouchers.GetVouchers(typVoucher.ID, typConnection)
+        typVoucher.ExpiryDate = New Date(2028, 1, 1)
+        Assert.True(clsVouchers.UpdateVouchers(typVoucher, typConnection))
+        Dim typCustomer As New cls_LoyaltyCustomer With {.Code = "L001", .FirstName = "Ada", .Surname = "Byron", .Active = DBConnector.YesNoType.Yes}
+        Assert.True(clsLoyaltyCustomer.InsertLoyaltyCustomer(typCustomer, typConnection))
+        typCustomer = clsLoyaltyCustomer.GetLoyaltyCustomerList(" WHERE [Code] = 'L001'", typConnection).Single()
+        typCustomer.Surname = "Lovelace"
+        Assert.True(clsLoyaltyCustomer.UpdateLoyaltyCustomer(typCustomer, typConnection))
+        Assert.True(clsLoyaltyCustomerCard.InsertLoyaltyCustomerCard(New cls_LoyaltyCustomerCard With {.LoyaltyCustomerID = typCustomer.ID, .Barcode = "9300000000017", .StatusID = 1}, typConnection))
+        Dim typCard As cls_LoyaltyCustomerCard = clsLoyaltyCustomerCard.GetLoyaltyCustomerCard(" WHERE [Barcode] = '9300000000017'", typConnection)
+        typCard.StatusID = 2
+        Assert.True(clsLoyaltyCustomerCard.UpdateLoyaltyCustomerCard(typCard, typConnection))
+
+        Assert.Equal("Back counter", clsTill.GetTill(typTill.ID, typConnection).Description)
+        Assert.Equal(45D, CDec(clsTillTransaction.GetTillTransaction(typTxn.ID, typConnection).Amount))
+        Assert.Equal(New Date(2028, 1, 1), clsVouchers.GetVouchers(typVoucher.ID, typConnection).ExpiryDate)
+        ' The edit is logged against the voucher as a change worth nothing; the log entry itself can be corrected.
+        Dim typChange As cls_VoucherTxn = clsVoucherTxn.GetVoucherTxn(" WHERE [VoucherID] = " & typVoucher.ID & " AND [TxnType] = " & CInt(eVoucherTxnType.Changed), typConnection)
+        Assert.Equal(0, typChange.TxnValue, 2)
+        typChange.EmployeeID = 41
+        Assert.True(clsVoucherTxn.UpdateVoucherTxn(typChange, typConnection))
+        Assert.Equal(41L, clsVoucherTxn.GetVoucherTxn(" WHERE [ID] = " & typChange.ID, typConnection).EmployeeID)
+        Assert.Equal("Lovelace", clsLoyaltyCustomer.GetLoyaltyCustomer(typCustomer.ID, typConnection).Surname)
+        Assert.Equal(2L, clsLoyaltyCustomerCard.GetLoyaltyCustomerCardList(" WHERE [LoyaltyCustomerID] = " & typCustomer.ID, typConnection).Single().StatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PointOfSaleSetUpLinksAreEditedAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstScreens As New List(Of cls_POSScreen)
+        For Each sName In {"Front counter", "Drive through"}
+            Assert.True(clsPOSScreen.InsertPOSScreen(New cls_POSScreen With {.ScreenName = sName, .Description = "Counter sales"}, typConnection))
+            lstScreens.Add(clsPOSScreen.GetPOSScreens(" WHERE [Name] = '" & sName & "'", typConnection).Single())
+        Next
+        lstScreens(0).Description = "Walk-in sales"
+        Assert.True(clsPOSScreen.UpdatePOSScreen(lstScreens(0), typConnection))
+        Dim typTerminals As New cls_POSTerminalGroup With {.Name = "Counters", .Description = "Counter tills"}
+        Assert.True(clsPOSTerminalGroup.InsertPOSTerminalGroup(typTerminals, typConnection))
+        typTerminals = clsPOSTerminalGroup.GetPOSTerminalGroups("", typConnection).Single()
+        Assert.True(clsPOSTerminalGroupScreen.InsertPOSTerminalGroupScreen(New cls_POSTerminalGroupScreen With {.POSScreenGroupID = typTerminals.ID, .POSScreenID = lstScreens(0).ID}, typConnection))
+        Assert.True(clsPOSTerminalGroupMachine.InsertPOSTerminalGroupMachine(New cls_POSTerminalGroupMachine With {.POSScreenGroupID = typTerminals.ID, .MachineName = "TILL-01", .FriendlyName = "Till one", .TillID = 5}, typConnection))
+        Assert.True(clsPOSGroupScreen.InsertPOSGroupScreen(New cls_POSGroupScreen With {.POSScreenID = lstScreens(0).ID, .POSGroupID = 8}, typConnection))
+        Assert.True(clsPOSEmployeeGroupEmployee.InsertPOSEmployeeGroupEmployee(New cls_POSEmployeeGroupEmployee With {.POSEmployeeGroupID = 3, .EmployeeID = 41}, typConnection))
+        Assert.True(clsPOSEmployeeGroupFunction.InsertPOSEmployeeGroupFunction(New cls_POSEmployeeGroupFunction With {.POSEmployeeGroupID = 3, .ReferenceTypeID = 3, .ReferenceID = 9}, typConnection))
+        Assert.True(clsPOSDataBinding.InsertPOSDataBinding(New cls_POSDataBinding With {.ReferenceID = 12, .ReferenceTypeID = 4, .ReferencePropertyName = "Text", .BindingDataSource = "SalesOrder", .BindingMember = "TotalAmount"}, typConnection))
+
+        ' Each link is moved or renamed and read back by its ID.
+        Dim typTerminalScreen As cls_POSTerminalGroupScreen = clsPOSTerminalGroupScreen.GetPOSTerminalGroupScreen(" WHERE [ptgs].[POSTerminalGroupID] = " & typTerminals.ID, typConnection)
+        typTerminalScreen.POSScreenID = lstScreens(1).ID
+        Assert.True(clsPOSTerminalGroupScreen.UpdatePOSTerminalGroupScreen(typTerminalScreen, typConnection))
+        Dim typMachine As cls_POSTerminalGroupMachine = clsPOSTerminalGroupMachine.GetPOSTerminalGroupMachines(" WHERE [MachineName] = 'TILL-01'", typConnection).Single()
+        typMachine.FriendlyName = "Till 1"
+        Assert.True(clsPOSTerminalGroupMachine.UpdatePOSTerminalGroupMachine(typMachine, typConnection))
+        Dim typGroupScreen As cls_POSGroupScreen = clsPOSGroupScreen.GetPOSGroupScreen(" WHERE [POSScreenID] = " & lstScreens(0).ID, typConnection)
+        typGroupScreen.POSGroupID = 9
+        Assert.True(clsPOSGroupScreen.UpdatePOSGroupScreen(typGroupScreen, typConnection))
+        Dim typEmployee As cls_POSEmployeeGroupEmployee = clsPOSEmployeeGroupEmployee.GetPOSEmployeeGroupEmployee(" WHERE [POSEmployeeGroupID] = 3", typConnection).Single()
+        typEmployee.EmployeeID = 42
+        Assert.True(clsPOSEmployeeGroupEmployee.UpdatePOSEmployeeGroupEmployee(typEmployee, typConnection))
+        Dim typFunction As cls_POSEmployeeGroupFunction = clsPOSEmployeeGroupFunction.GetPOSEmployeeGroupFunction(" WHERE [POSEmployeeGroupID] = 3", typConnection)
+        typFunction.ReferenceID = 10
+        Assert.True(clsPOSEmployeeGroupFunction.UpdatePOSEmployeeGroupFunction(typFunction, typConnection))
+        Dim typBinding As cls_POSDataBinding = clsPOSDataBinding.GetPOSDataBinding(" WHERE [ReferenceID] = 12", typConnection)
+        typBinding.BindingMember = "TaxAmount"
+        Assert.True(clsPOSDataBinding.UpdatePOSDataBinding(typBinding, typConnection))
+
+        Assert.Equal("Walk-in sales", clsPOSScreen.GetPOSScreen(lstScreens(0).ID, typConnection).Description)
+        Assert.Equal("Drive through", clsPOSTerminalGroupScreen.GetPOSTerminalGroupScreen(typTerminalScreen.ID, typConnection).ScreenName)
+        Assert.Equal("Till 1", clsPOSTerminalGroupMachine.GetPOSTerminalGroupMachine(" WHERE [MachineName] = 'TILL-01'", typConnection).FriendlyName)
+        Assert.Equal(9L, clsPOSGroupScreen.GetPOSGroupScreen(typGroupScreen.ID, typConnection).POSGroupID)
+        Assert.Equal(42L, clsPOSEmployeeGroupEmployee.GetPOSEmployeeGroupEmployee(" WHERE [ID] = " & typEmployee.ID, typConnection).Single().EmployeeID)
+        Assert.Equal(10L, clsPOSEmployeeGroupFunction.GetPOSEmployeeGroupFunction(typFunction.ID, typConnection).ReferenceID)
+        Assert.Equal("TaxAmount", clsPOSDataBinding.GetPOSDataBinding(typBinding.ID, typConnection).BindingMember)
+
+        ' Then each is removed, and the terminal group with them.
+        Assert.True(clsPOSTerminalGroupScreen.DeletePOSTerminalGroupScreen(typTerminalScreen, typConnection))
+        Assert.True(clsPOSTerminalGroupMachine.DeletePOSTerminalGroupMachine(typMachine, typConnection))
+        Assert.True(clsPOSTerminalGroup.DeletePOSTerminalGroup(typTerminals, typConnection))
+        Assert.True(clsPOSGroupScreen.DeletePOSGroupScreen(typGroupScreen, typConnection))
+        Assert.True(clsPOSEmployeeGroupEmployee.DeletePOSEmployeeGroupEmployee(typEmployee, typConnection))
+        Assert.True(clsPOSDataBinding.DeletePOSDataBinding(typBinding, typConnection))
+        Assert.Equal(0L, clsPOSTerminalGroupScreen.GetPOSTerminalGroupScreen(typTerminalScreen.ID, typConnection).ID)
+        Assert.Empty(clsPOSTerminalGroupMachine.GetPOSTerminalGroupMachines(" WHERE [MachineName] = 'TILL-01'", typConnection))
+        Assert.Empty(clsPOSTerminalGroup.GetPOSTerminalGroups("", typConnection))
+        Assert.Equal(0L, clsPOSGroupScreen.GetPOSGroupScreen(typGroupScreen.ID, typConnection).ID)
+        Assert.Empty(clsPOSEmployeeGroupEmployee.GetPOSEmployeeGroupEmployee(" WHERE [POSEmployeeGroupID] = 3", typConnection))
+        ' A binding is only detached from its control.
+        Assert.Equal(0L, clsPOSDataBinding.GetPOSDataBinding(typBinding.ID, typConnection).ReferenceID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PostcodeEditedIsFoundByItsCodeAndAPostOfficeBoxOnlyWhenNotAskingForPhysical()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lBoxTypeID As Long = TestDatabase.AddParam(typConnection, "POSTCODE_TYPE", "POBOX", 0)
+        Assert.True(clsPostcode.InsertPostcode(New cls_Postcode With {.Postcode = "2000", .Suburb = "Harbour", .State = "NSW"}, typConnection))
+        Assert.True(clsPostcode.InsertPostcode(New cls_Postcode With {.Postcode = "2000", .Suburb = "Harbour Boxes", .State = "NSW", .PostcodeTypeID = lBoxTypeID}, typConnection))
+        Dim typStreet As cls_Postcode = clsPostcode.GetPostcodes(" 2000 ", typConnection, True).Single()
+        Dim typBefore As cls_Postcode = CType(typStreet.Clone(), cls_Postcode)
+        typStreet.Suburb = "Harbourside"
+        Assert.True(clsPostcode.UpdatePostcode(typStreet, typConnection))
+
+        Assert.Equal({"Harbour Boxes", "Harbourside"}, clsPostcode.GetPostcodes("2000", typConnection, False).Select(Function(p) p.Suburb).OrderBy(Function(s) s).ToArray())
+        Dim typRead As cls_Postcode = clsPostcode.GetPostcodes("2000", typConnection, True).Single()
+        Assert.True(typRead.Equals(typStreet))
+        Assert.False(typRead.Equals(typBefore))
+        Assert.Empty(clsPostcode.GetPostcodes("200", typConnection, False))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub GatheredRequestEditedReplacesItsLinesAndALineCanBeRepriced()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "PURCHASEREQUESTTOORDER", "PurchaseRequestToOrder", "RequestToOrderNo", "RO")
+        Dim typGather As New cls_PurchaseRequestToOrder With {.SupplierID = 3, .WarehouseID = 4, .ProductID = 31}
+        typGather.RequestToOrderLines = {New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 51, .SupplierID = 3, .CostPrice = 2.5D},
+                                         New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 52, .SupplierID = 3, .CostPrice = 4D}}
+        Assert.True(clsPurchaseRequestToOrder.InsertPurchaseRequestToOrder(typGather, typConnection))
+        Dim typEdit As cls_PurchaseRequestToOrder = clsPurchaseRequestToOrder.GetPurchaseRequestToOrder(typGather.ID, typConnection)
+        typEdit.WarehouseID = 5
+        typEdit.RequestToOrderLines = {New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 52, .SupplierID = 3, .CostPrice = 4D},
+                                       New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 53, .SupplierID = 3, .CostPrice = 6D}}
+
+        Assert.True(clsPurchaseRequestToOrder.UpdatePurchaseRequestToOrder(typEdit, typConnection))
+
+        Assert.Equal(5L, clsPurchaseRequestToOrder.GetPurchaseRequestToOrder(typGather.ID, typConnection).WarehouseID)
+        Assert.Equal(0L, clsPurchaseRequestToOrderLine.GetPurchaseRequestToOrderLine(" WHERE [PurchaseRequestLineID] = 51", typConnection).ID)
+        Dim typLine As cls_PurchaseRequestToOrderLine = clsPurchaseRequestToOrderLine.GetPurchaseRequestToOrderLine(" WHERE [PurchaseRequestLineID] = 53", typConnection)
+        Assert.Equal(typGather.ID, typLine.RequestToOrderID)
+        typLine.CostPrice = 5.5D
+        Assert.True(clsPurchaseRequestToOrderLine.UpdatePurchaseRequestToOrderLine(typLine, typConnection))
+        Assert.Equal(5.5D, clsPurchaseRequestToOrderLine.GetPurchaseRequestToOrderLine(typLine.ID, typConnection).CostPrice)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
