@@ -660,7 +660,7 @@ Public Class clsSalesOrderAutoDespatch
                 If Not bRequirePackage AndAlso decOrderQty > 0D Then
                     If Not bCanPickNegative Then
                         Dim strResult As String = ""
-                        clsCommonFunctions.GetDetail(.Item(0)("ProductID"), strResult, "", AdvancedTextBox.eSearchField.Code, "Product", "Code", "LongDescription", False, "", typConnection.chlHandler, "")
+                        clsCommonFunctions.GetDetail(.Item(0)("ProductID"), strResult, "", AdvancedTextBox.eSearchField.ID, "Product", "Code", "LongDescription", False, "", typConnection.chlHandler, "")
                         typConnection.chlHandler.MLMsg_Handler("clsSalesOrderAutoDespatch_2", MsgBoxStyle.Exclamation, strResult)
                     End If
                 End If

@@ -149,4 +149,73 @@ Public Class OrderLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SuppliersCostTemplateSetsTheRatesOfAnOrdersCostsUntilItsGroupIsDeleted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Freight and duty are costed per unit; duty is listed on every order, freight only through a template.
+        Dim lPerUnitID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST_METHOD", "UNIT", ePurchaseCostMethod.RatePerUnit)
+        Dim sCost As String = "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [NumField3], [NumField4], [NumField5], [NumField6], [NumField7], [FlagField1], [TextField1], [TextField2], [TextField3]) " &
+                              "VALUES ('PURCHASE_COST', @Code, @Code, @MethodID, 1, @Seq, @Rate, 0, 0, @Listed, 0, 'Rate', '', '')"
+        Assert.True(typConnection.dbcConnector.ExecSQL(sCost, New Hashtable From {{"@Code", "FRT"}, {"@MethodID", lPerUnitID}, {"@Seq", 1}, {"@Rate", 1}, {"@Listed", 0}}))
+        Dim lFreightID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL(sCost, New Hashtable From {{"@Code", "DUTY"}, {"@MethodID", lPerUnitID}, {"@Seq", 2}, {"@Rate", 0.1}, {"@Listed", clsYesNoVar.Yes(typConnection)}}))
+        Dim lDutyID As Long = typConnection.dbcConnector.Identity
+        ' Supplier 3's template for product 31: freight at 0.75 and duty at 0.20 a unit.
+        For Each typRate In {New cls_PurchaseOrderCostDetailTemplate With {.ProductID = 31, .SupplierID = 3, .PurchaseCostID = lFreightID, .Rate1 = 0.75},
+                             New cls_PurchaseOrderCostDetailTemplate With {.ProductID = 31, .SupplierID = 3, .PurchaseCostID = lDutyID, .Rate1 = 0.2}}
+            Assert.True(clsPurchaseOrderCostDetailTemplate.InsertPurchaseOrderCostDetailTemplate(typRate, typConnection))
+        Next
+        Dim typGroup As New cls_PurchaseOrderCostDetailTemplate With {.ProductID = 31, .SupplierID = 3}
+        Dim fnCosts = Function(typChosen As cls_PurchaseOrderCostDetailTemplate) As Double()
+                          Dim typOrder As New cls_PurchaseOrder With {.ID = 7, .SupplierID = 3, .PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = 31, .QtyOrdered = 20, .LocalExtendedCost = 100}}}
+                          Dim dtvCosts As New DataView(clsPurchaseOrderCostDetail.ConvertListToDataTable(New List(Of cls_PurchaseOrderCostDetail)))
+                          Assert.True(clsPurchaseOrderCostDetail.InitialiseCosts(typOrder, dtvCosts, typChosen, typConnection))
+                          Return typOrder.PurchaseOrderCostDetails.OrderBy(Function(c) c.PurchaseCostID).Select(Function(c) c.CostResult).ToArray()
+                      End Function
+
+        ' Chosen, the template brings both its costs at its rates; not chosen, the listed duty still takes the template's rate.
+        Assert.Equal({15.0, 4.0}, fnCosts(typGroup))
+        Assert.Equal({4.0}, fnCosts(Nothing))
+        Dim typDuty As cls_PurchaseOrderCostDetailTemplate = clsPurchaseOrderCostDetailTemplate.GetPurchaseOrderCostDetailTemplate(" WHERE [PurchaseCostID] = " & lDutyID, typConnection)
+        typDuty.Rate1 = 0.3
+        Assert.True(clsPurchaseOrderCostDetailTemplate.UpdatePurchaseOrderCostDetailTemplate(typDuty, typConnection))
+        Assert.Equal({6.0}, fnCosts(Nothing))
+        ' With the group deleted, the duty falls back to its own rate.
+        Assert.True(clsPurchaseOrderCostDetailTemplate.Delete_PurchaseOrderCostDetailTemplate_Group(typGroup, typConnection))
+        Assert.Equal({2.0}, fnCosts(Nothing))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PickGeneratedForAnOrderReservesItsBinWithoutShippingOrWarnsOfTheShortProduct()
+        For Each decBinQty In {130D, 100D}
+            Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
+            Dim lCartonID, lBatchBinID As Long
+            Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, decBinQty, lCartonID, lBatchBinID)
+            Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [LongDescription] = 'Widget' WHERE [ID] = @ID", New Hashtable From {{"@ID", lProductID}}))
+            ' 10 cartons are 120 units.
+            Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 10)
+
+            Dim bGenerated As Boolean = clsSalesOrderAutoDespatch.GenerateSalesOrderPick(typOrder.ID, False, typConnection)
+
+            Dim lStatusID As Long = clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).OperationalStatusID
+            If decBinQty = 130D Then
+                Assert.True(bGenerated)
+                Assert.Equal(clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.PickJobGenerated, typConnection), lStatusID)
+                Dim rowDetail As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ProdWHBatchBinID], [SOHQtyShipped] FROM [SalesOrderBatchDetail]").Tables(0).Rows.Cast(Of DataRow).Single()
+                Assert.Equal(lBatchBinID, CLng(rowDetail("ProdWHBatchBinID")))
+                Assert.Equal(120D, CDec(rowDetail("SOHQtyShipped")))
+                ' Nothing has left the bin yet.
+                Assert.Equal(130D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+                Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+            Else
+                ' Short, the order stays entered and the user is told which product is short.
+                Assert.False(bGenerated)
+                Assert.Equal(clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Entered, typConnection), lStatusID)
+                Assert.EndsWith("clsSalesOrderAutoDespatch_2: WIDGET", typConnection.chlHandler.GetMessageHistory())
+                Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.None))
+            End If
+        Next
+    End Sub
+
 End Class

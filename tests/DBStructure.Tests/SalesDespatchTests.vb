@@ -2,7 +2,7 @@
 Public Class SalesDespatchTests
 
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an order's address calls no geocoder.</summary>
-    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+    Friend Shared Function ConnectWithoutGeocoding() As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
@@ -25,7 +25,7 @@ Public Class SalesDespatchTests
     ''' Sales order numbering and statuses, product WIDGET with its carton of 12 in warehouse 4, and bin A01 of that warehouse
     ''' holding decBinQty of it; returns the product's ID and gives the bin batch's ID.
     ''' </summary>
-    Private Shared Function SeedStockInBin(ByVal typConnection As clsConnectionVars, ByVal decBinQty As Decimal, ByRef lCartonID As Long, ByRef lBatchBinID As Long) As Long
+    Friend Shared Function SeedStockInBin(ByVal typConnection As clsConnectionVars, ByVal decBinQty As Decimal, ByRef lCartonID As Long, ByRef lBatchBinID As Long) As Long
         TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
         For Each eStatus In {eSalesOrdPhysicalStatus.Entered, eSalesOrdPhysicalStatus.PickJobGenerated, eSalesOrdPhysicalStatus.Picked, eSalesOrdPhysicalStatus.Despatched}
             TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eStatus.ToString(), CInt(eStatus))
@@ -42,7 +42,7 @@ Public Class SalesDespatchTests
     End Function
 
     ''' <summary>A saved sales order of customer 12 from warehouse 4 to destination 77: iCartons cartons of the product at 2.50, with the financial status given.</summary>
-    Private Shared Function SaveOrder(ByVal typConnection As clsConnectionVars, ByVal lProductID As Long, ByVal lCartonID As Long, ByVal iCartons As Integer, Optional ByVal lFinancialStatusID As Long = 0) As cls_SalesOrder
+    Friend Shared Function SaveOrder(ByVal typConnection As clsConnectionVars, ByVal lProductID As Long, ByVal lCartonID As Long, ByVal iCartons As Integer, Optional ByVal lFinancialStatusID As Long = 0) As cls_SalesOrder
         Dim typOrder As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4, .DestinationID = 77, .FinancialStatusID = lFinancialStatusID,
                                                  .OperationalStatusID = clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Entered, typConnection),
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
