@@ -2,7 +2,7 @@
 Public Class OrderLaterJobsTests
 
     <Fact>
-    Public Sub TillVoucherAndLoyaltyRecordsEditedAreReadBackChanged()
+    Public Sub TillVoucherLoyaltyAndParkedSaleRecordsEditedAreReadBackChanged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typTill As cls_Till = clsTill.GetTill(TillTests.AddTill(typConnection, "T1"), typConnection)
         typTill.Description = "Back counter"
@@ -25,6 +25,14 @@ Public Class OrderLaterJobsTests
         Dim typCard As cls_LoyaltyCustomerCard = clsLoyaltyCustomerCard.GetLoyaltyCustomerCard(" WHERE [Barcode] = '9300000000017'", typConnection)
         typCard.StatusID = 2
         Assert.True(clsLoyaltyCustomerCard.UpdateLoyaltyCustomerCard(typCard, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Employee] ([EmployeeNo], [Name]) VALUES ('E1', 'Dana')"))
+        Dim lEmployeeID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo]) VALUES ('SO000044', '00')"))
+        Dim typParked As New cls_POSParkedSalesOrder With {.MachineName = "TILL-1", .EmployeeID = lEmployeeID, .SalesOrderID = typConnection.dbcConnector.Identity, .ParkedDateTime = New Date(2026, 8, 3, 10, 15, 0)}
+        Assert.True(clsPOSParkedSalesOrder.InsertPOSParkedSalesOrder(typParked, typConnection))
+        typParked = clsPOSParkedSalesOrder.GetPOSParkedSalesOrderList("", typConnection).Single()
+        typParked.MachineName = "TILL-2"
+        Assert.True(clsPOSParkedSalesOrder.UpdatePOSParkedSalesOrder(typParked, typConnection))
 
         Assert.Equal("Back counter", clsTill.GetTill(typTill.ID, typConnection).Description)
         Assert.Equal(45D, CDec(clsTillTransaction.GetTillTransaction(typTxn.ID, typConnection).Amount))
@@ -37,6 +45,7 @@ Public Class OrderLaterJobsTests
         Assert.Equal(41L, clsVoucherTxn.GetVoucherTxn(" WHERE [ID] = " & typChange.ID, typConnection).EmployeeID)
         Assert.Equal("Lovelace", clsLoyaltyCustomer.GetLoyaltyCustomer(typCustomer.ID, typConnection).Surname)
         Assert.Equal(2L, clsLoyaltyCustomerCard.GetLoyaltyCustomerCardList(" WHERE [LoyaltyCustomerID] = " & typCustomer.ID, typConnection).Single().StatusID)
+        Assert.Equal("TILL-2", clsPOSParkedSalesOrder.GetPOSParkedSalesOrder(typParked.ID, typConnection).MachineName)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -216,6 +225,89 @@ Public Class OrderLaterJobsTests
                 Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.None))
             End If
         Next
+    End Sub
+
+    <Fact>
+    Public Sub IndentOrderReceivedDespatchesTheSalesOrderItWasBoughtForFromTheReceivedBatch()
+        Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 0, lCartonID, lBatchBinID)
+        PurchasingTests.SeedOrderNumbering(typConnection)
+        Dim typSalesOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
+        Dim lBinID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [BinLocationID] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0))
+        Dim lIndentID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Param] WHERE [Param] = 'PURCHASE_ORDER_TYPE' AND [Code] = 'INDENT'").Tables(0).Rows(0)(0))
+        Dim typIndent As New cls_PurchaseOrder With {.PrincipalID = -1, .SupplierID = 7, .WarehouseID = 4, .OrderDate = Today, .OrderTypeID = lIndentID, .SalesOrderID = typSalesOrder.ID, .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
+        typIndent.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lCartonID, .QtyOrdered = 5, .UnitCost = 2, .LineExtendedCost = 10, .LocalExtendedCost = 10}}
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typIndent, False, typConnection))
+
+        ' All 5 cartons arrive in batch B1, into bin A01.
+        typIndent._OrigStatusID = typIndent.StatusID
+        typIndent.StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Receipted, typConnection))
+        typIndent._IsReceipt = True
+        typIndent.ReceiptDate = Today
+        With typIndent.PurchaseOrderLines(0)
+            .QtyReceived = 5
+            .BatchDetailLines.Add(New cls_PurchaseOrderBatchDetail With {.SerialBatch = "B1", .BinLocationID = lBinID, .QtyOrdered = 5, .QtyReceived = 5, .UnitCost = 2})
+        End With
+        Assert.True(clsPurchaseOrder.UpdatePurchaseOrder(typIndent, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Despatched, typConnection), clsSalesOrder.GetSalesOrder(typSalesOrder.ID, typConnection, True).OperationalStatusID)
+        Dim rowDetail As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [SerialBatch], [SOHQtyShipped], [ProdWHBatchBinID] FROM [SalesOrderBatchDetail]").Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("B1", rowDetail("SerialBatch").ToString())
+        Assert.Equal(60D, CDec(rowDetail("SOHQtyShipped")))
+        ' What came in for the order went straight out again.
+        Dim rowBin As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [Serial_Batch], [BinLocationID], [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & CLng(rowDetail("ProdWHBatchBinID"))).Tables(0).Rows(0)
+        Assert.Equal("B1", rowBin("Serial_Batch").ToString())
+        Assert.Equal(lBinID, CLng(rowBin("BinLocationID")))
+        Assert.Equal(0D, CDec(rowBin("SOHQty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CostBreakdownOfADespatchedLineNamesTheReceiptItsStockCameFrom()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim fnInsert = Function(sSQL As String, colValues As Hashtable) As Long
+                           Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colValues))
+                           Return typConnection.dbcConnector.Identity
+                       End Function
+        ' Stock of product 31 received on purchase order PO0001 at a landed cost of 3.20, then shipped on two lines of sales order 9.
+        Dim lPurchaseOrderID As Long = fnInsert("INSERT INTO [PurchaseOrder] ([OrderNo]) VALUES ('PO0001')", New Hashtable)
+        Dim lPurchaseLineID As Long = fnInsert("INSERT INTO [PurchaseOrderLine] ([PurchaseOrderID], [ProductID], [QtyReceived], [LocalLandedUnitCost]) VALUES (@OrderID, 31, 10, 3.2)", New Hashtable From {{"@OrderID", lPurchaseOrderID}})
+        Dim lReceiptID As Long = fnInsert("INSERT INTO [WMS_ProdWHBatchBinReceipt] ([ReferenceTypeID], [ReferenceID], [ReferenceDetailLineID], [SOHQty]) VALUES (@TypeID, @OrderID, @LineID, 120)",
+                                          New Hashtable From {{"@TypeID", TestDatabase.AddParam(typConnection, "RECEIPT_REFERENCE_TYPE", "PO", 1)}, {"@OrderID", lPurchaseOrderID}, {"@LineID", lPurchaseLineID}})
+        Dim lLineIDs As New List(Of Long)
+        For Each iQty In {24, 12}
+            lLineIDs.Add(fnInsert("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID]) VALUES (9, 31, 4)", New Hashtable))
+            Dim lBatchID As Long = fnInsert("INSERT INTO [SalesOrderBatchDetail] ([SalesOrderID], [SalesOrderLineID], [ProductID], [SOHQtyShipped]) VALUES (9, @LineID, 31, @Qty)", New Hashtable From {{"@LineID", lLineIDs.Last()}, {"@Qty", iQty}})
+            Dim lTransactionID As Long = fnInsert("INSERT INTO [WMS_StockTransaction] ([PrincipalID], [ProductID], [WarehouseID], [Qty], [TransactionType], [ReferenceID], [ReferenceDetailLineID]) VALUES (-1, 31, 4, @Qty, 2, 9, @BatchID)", New Hashtable From {{"@Qty", -iQty}, {"@BatchID", lBatchID}})
+            fnInsert("INSERT INTO [WMS_ProdWHBatchBinReceiptTransaction] ([ProdWHBatchBinReceiptID], [StockTransactionID], [SOHQty]) VALUES (@ReceiptID, @TransactionID, @Qty)", New Hashtable From {{"@ReceiptID", lReceiptID}, {"@TransactionID", lTransactionID}, {"@Qty", -iQty}})
+        Next
+
+        Dim rowLine As DataRow = clsSalesOrderLine.LineUnitCost_Dataset(9, lLineIDs(1), typConnection).Tables(0).Rows.Cast(Of DataRow).Single()
+        Dim dtsOrder As DataSet = clsSalesOrderLine.LineUnitCost_Dataset(9, 0, typConnection)
+
+        Assert.Equal(12D, CDec(rowLine("SOHQty")))
+        Assert.Equal("PO0001", rowLine("PurchaseOrderNo").ToString())
+        Assert.Equal(lPurchaseLineID, CLng(rowLine("PurchaseOrderLineID")))
+        Assert.Equal(3.2D, CDec(rowLine("LocalLandedUnitCost")))
+        Assert.Equal(36D, dtsOrder.Tables(0).Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("SOHQty"))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub LineIsTrackedOnceItsOutsideConsignmentHasStarted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineIDs As New List(Of Long)
+        For Each sStatus In {"Pending", "STARTED"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [ExternalConsignmentStatus]) VALUES (9, 31, @Status)", New Hashtable From {{"@Status", sStatus}}))
+            lLineIDs.Add(typConnection.dbcConnector.Identity)
+        Next
+
+        Assert.False(clsSalesOrderLine.IsGPSActive(9, lLineIDs(0), typConnection))
+        Assert.True(clsSalesOrderLine.IsGPSActive(9, lLineIDs(1), typConnection))
+        Assert.True(clsSalesOrderLine.IsGPSActive(9, 0, typConnection))
+        Assert.False(clsSalesOrderLine.IsGPSActive(8, 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
