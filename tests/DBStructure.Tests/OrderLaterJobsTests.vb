@@ -310,4 +310,53 @@ Public Class OrderLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PrintedTemplateIsFlaggedAndGivenItsStatusAndAReprintedBulkSlipCountsItsVersions()
+        Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_TEMPLATE", "SalesOrder_Template", "OrderNo", "ST")
+        Dim typTemplate As cls_SalesOrder = SalesQuoteTests.NewOrder(SalesQuoteTests.AddStockedProduct(typConnection))
+        Assert.Equal("ST0001", clsSalesOrder_Template.InsertSalesOrder(typTemplate, typConnection))
+        Dim typSlip As New cls_SalesOrderBulkSlip With {.DateCreated = New Date(2026, 8, 3), .WarehouseID = 4, .DateWanted = New Date(2026, 8, 4), .PrintNeededFlag = DBConnector.YesNoType.Yes}
+        Assert.True(clsSalesOrderBulkSlip.InsertSalesOrderBulkSlip(typSlip, typConnection))
+
+        Assert.True(clsSalesOrder_Template.UpdateOrderPrintedFlag(typTemplate.ID, DBConnector.YesNoType.Yes, typConnection))
+        Assert.True(clsSalesOrder_Template.UpdateFinancialStatusID(14, typTemplate.ID, False, 0, typConnection))
+        Assert.True(clsSalesOrderBulkSlip.IncrementPrintVersion(typSlip.ID, typConnection))
+        Assert.True(clsSalesOrderBulkSlip.IncrementPrintVersion(typSlip.ID, typConnection))
+
+        Dim typRead As cls_SalesOrder = clsSalesOrder_Template.GetSalesOrder(typTemplate.ID, typConnection, True)
+        Assert.Equal(CInt(DBConnector.YesNoType.Yes), CInt(typRead.OrderPrinted))
+        Assert.Equal(14L, typRead.FinancialStatusID)
+        Dim typReadSlip As cls_SalesOrderBulkSlip = clsSalesOrderBulkSlip.GetSalesOrderBulkSlip(typSlip.ID, typConnection, True)
+        Assert.Equal(2, typReadSlip.PrintNumber)
+        Assert.Equal(DBConnector.YesNoType.No, typReadSlip.PrintNeededFlag)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrdersShipmentDetailAndImportExceptionAreEditedAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField8]) VALUES ('PACKAGE_TYPE', 'PLT', 'Pallet', 5)"))
+        Dim lPalletID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsCustomerOrderShipmentDetail.InsertOrderShipmentDetail(New cls_CustomerOrderShipmentDetail With {.ReferenceTypeID = ReferenceType.CustomerOrder, .ReferenceID = 7, .Qty = 2, .PackageTypeID = lPalletID, .PackageWeight = 120.5D, .TotalWeight = 241D}, typConnection))
+        Dim typDetail As cls_CustomerOrderShipmentDetail = clsCustomerOrderShipmentDetail.GetCustomerOrderShipmentDetail(" WHERE [ReferenceID] = 7", typConnection)
+        typDetail.Qty = 3
+        typDetail.TotalWeight = 361.5D
+        Assert.True(clsCustomerOrderShipmentDetail.UpdateOrderShipmentDetail(typDetail, typConnection))
+        Dim typException As New cls_CustomerOrderImportExceptions With {.CustomerOrderID = 7, .RawDataLine = "7;X9", .ErrorMessage = "Unknown product", .FileName = "orders.csv", .LogWhen = New Date(2026, 7, 1)}
+        Assert.True(clsCustomerOrderImportException.InsertCustomerOrderImportExceptions(typException, typConnection))
+        typException = clsCustomerOrderImportException.GetCustomerOrderImportExceptions(" WHERE [CustomerOrderID] = 7", typConnection)
+        typException.IsExceptionCleared = DBConnector.YesNoType.Yes
+        Assert.True(clsCustomerOrderImportException.UpdateCustomerOrderImportExceptions(typException, typConnection))
+
+        Dim typRead As cls_CustomerOrderShipmentDetail = clsCustomerOrderShipmentDetail.GetCustomerOrderShipmentDetail(" WHERE [ID] = " & typDetail.ID, typConnection)
+        Assert.Equal(3, typRead.Qty)
+        Assert.Equal(361.5D, typRead.TotalWeight)
+        Assert.Equal(5L, typRead._CommodityID)
+        Assert.Equal(DBConnector.YesNoType.Yes, clsCustomerOrderImportException.GetCustomerOrderImportExceptions(typException.ID, typConnection).IsExceptionCleared)
+        Assert.False(clsCustomerOrderImportException.IsExistExceptions(7, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
