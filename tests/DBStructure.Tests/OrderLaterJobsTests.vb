@@ -359,4 +359,32 @@ Public Class OrderLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PurchaseRequestEditedKeepsChangesAddsAndRemovesItsLines()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
+        Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True, .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
+        typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves", .QtyRequested = 12, .QtyApproved = 12, .WarehouseID = 1},
+                                           New cls_PurchaseRequestLine With {.LineNumber = "2", .ProductDesc = "Goggles", .QtyRequested = 2, .QtyApproved = 2, .WarehouseID = 1}}
+        Assert.NotEqual("", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        Dim lGogglesID As Long = typRequest.PurchaseRequestLines(1).ID
+        typRequest.Reference = "Workshop and store"
+        typRequest.PurchaseRequestLines(0).QtyApproved = 10
+        typRequest.PurchaseRequestLines(1)._IsDeleted = True
+        typRequest.PurchaseRequestLines = typRequest.PurchaseRequestLines.Concat({New cls_PurchaseRequestLine With {.LineNumber = "3", .ProductDesc = "Masks", .QtyRequested = 5, .QtyApproved = 5, .WarehouseID = 1}}).ToArray()
+
+        Assert.True(clsPurchaseRequest.UpdatePurchaseRequest(typRequest, typConnection))
+
+        Assert.Equal("Workshop and store", clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection).Reference)
+        Assert.Equal(10D, CDec(clsPurchaseRequestLine.GetPurchaseRequestLine(typRequest.PurchaseRequestLines(0).ID, typConnection).SOHQtyApproved))
+        Assert.Equal(0L, clsPurchaseRequestLine.GetPurchaseRequestLine(lGogglesID, typConnection).ID)
+        Dim lMasksID As Long = typRequest.PurchaseRequestLines(2).ID
+        Assert.Equal("Masks", clsPurchaseRequestLine.GetPurchaseRequestLine(" WHERE [PurchaseRequestID] = " & typRequest.ID & " AND [LineNumber] = '3'", typConnection).ProductDesc)
+        ' A line's status is set on its own.
+        Dim lCompletedID As Long = CLng(clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID))
+        Assert.True(clsPurchaseRequestLine.UpdateLineStatus(lMasksID, lCompletedID, False, typConnection))
+        Assert.Equal(lCompletedID, clsPurchaseRequestLine.GetPurchaseRequestLine(lMasksID, typConnection).LineStatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
