@@ -55,7 +55,7 @@ Public Class ShopFloorTests
     End Sub
 
     ''' <summary>The staff grid's rows as the touch screen holds them: the staff header's and the employee's columns side by side.</summary>
-    Private Shared Function StaffGrid() As DataView
+    Friend Shared Function StaffGrid() As DataView
         Dim dtStaff As New DataTable
         For Each sColumn As String In {"ID", "BatchCardStaffID", "WarehouseID", "WorkCentreID", "ShiftID", "BatchCardID", "EmployeeID", "CreatedByID", "UpdatedByID", "Last_WorkCentreID"}
             dtStaff.Columns.Add(sColumn, GetType(Long))
