@@ -804,6 +804,7 @@ Public Class clsMFGJobProductColour
             sSQL = " DELETE FROM MFG_JobProductColour "
             sSQL += " WHERE ACTIVE = 0 AND JobID = " & typMFGJob.ID
             typConnection.dbcConnector.ExecSQL(sSQL)
+            Return dtsProduct
 
 
         Catch ex As Exception

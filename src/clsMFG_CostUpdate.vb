@@ -985,8 +985,6 @@ Public Class clsMFG_CostUpdate
             ' UpdateNo is generated inside the SQL batch, so it is read back to show on the form.
             If bSuccess And bIsCommit Then
 
-                typMFG_CostUpdate.ID = typConnection.dbcConnector.Identity
-
                 sSQL = "SELECT UpdateNo FROM MFG_CostUpdate WHERE ID = " & typMFG_CostUpdate.ID
 
                 dtsSource = typConnection.dbcConnector.GetDataSet(sSQL)

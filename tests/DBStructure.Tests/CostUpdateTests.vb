@@ -4,7 +4,7 @@ Imports DBConnector
 Public Class CostUpdateTests
 
     ''' <summary>A cost update dated 1 March 2027 with one line recommending costs of 3.30 for the product.</summary>
-    Private Shared Function NewCostUpdate(typConnection As clsConnectionVars, ByRef lProductID As Long) As cls_MFG_CostUpdate
+    Friend Shared Function NewCostUpdate(typConnection As clsConnectionVars, ByRef lProductID As Long) As cls_MFG_CostUpdate
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('TABLE', 'Table')"))
         lProductID = typConnection.dbcConnector.Identity
         Dim typUpdate As New cls_MFG_CostUpdate With {.CostDate = #3/1/2027#, .ProductID = lProductID, .DefaultMethod = eMFGCostUpdateGroup.Theoretical}

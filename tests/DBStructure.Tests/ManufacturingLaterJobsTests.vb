@@ -114,4 +114,147 @@ Public Class ManufacturingLaterJobsTests
         Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.None))
     End Sub
 
+    <Fact>
+    Public Sub MasterBatchIsChangedAndItsCardsListedForItsGrid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+
+        ' Read back with its cards, it is given a later due date and new notes.
+        Dim typRead As cls_FML_MasterBatch = clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection)
+        Assert.True(clsMasterBatch.LoadMasterBatchLines(typRead, typConnection))
+        Assert.Equal(2, typRead.BatchLines.Length)
+        typRead.ScheduleDueDate = #2/12/2027#
+        typRead.Notes = "For the spring range, late"
+        Assert.True(clsMasterBatch.UpdateFML_MasterBatch(typRead, Nothing, typRead.ID, typConnection))
+
+        Dim typAgain As cls_FML_MasterBatch = clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection)
+        Assert.Equal(#2/12/2027#, typAgain.ScheduleDueDate)
+        Assert.Equal("For the spring range, late", typAgain.Notes)
+        Assert.Equal(300.0, typAgain.Quantity)
+        ' The grid lists the same two cards, 300 between them.
+        Dim dtLines As DataTable = clsMasterBatch.GetMasterBatchLines(typMaster.ID, typConnection).Tables(0)
+        Assert.Equal({100D, 200D}, dtLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Quantity"))).OrderBy(Function(d) d).ToArray)
+        Assert.Equal(typRead.BatchLines.Select(Function(c) c.ID).OrderBy(Function(l) l).ToArray, dtLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("ID"))).OrderBy(Function(l) l).ToArray)
+        ' The resin stays committed once: 100 + 50.
+        Assert.Equal(150D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProposedCostUpdateIsCommittedLaterAndSetsTheProductCost()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "PRE_MFGCOST_UPDATE", "MFG_CostUpdate", "FolioNo", "F")
+        TestDatabase.AddAutoNumber(typConnection, "MFG_COST_UPDATE", "MFG_CostUpdate", "UpdateNo", "U")
+        Dim lProductID As Long
+        Dim typUpdate As cls_MFG_CostUpdate = CostUpdateTests.NewCostUpdate(typConnection, lProductID)
+        ' A second line, not ticked for the update.
+        typUpdate.MFGCostUpdateLines = {typUpdate.MFGCostUpdateLines(0), New cls_MFG_CostUpdateLine With {.ProductID = lProductID, .UpdateFlag = 0, .RecommTotalCost = 9}}
+        Assert.True(clsMFG_CostUpdate.InsertMFG_CostUpdate(typUpdate, False, typConnection))
+        Dim lUpdateID As Long = typUpdate.ID
+
+        ' The proposal, read back and given a lower material cost, is committed: it takes its update number.
+        Dim typRead As cls_MFG_CostUpdate = clsMFG_CostUpdate.GetMFG_CostUpdate(lUpdateID, typConnection)
+        typRead.MFGCostUpdateLines = typUpdate.MFGCostUpdateLines
+        typRead.MFGCostUpdateLines(0).RecommMaterialCost = 2.2
+        typRead.MFGCostUpdateLines(0).RecommTotalCost = 3
+        Assert.True(clsMFG_CostUpdate.UpdateMFG_CostUpdate(typRead, True, typConnection))
+
+        Assert.Equal(lUpdateID, typRead.ID)
+        Assert.Equal("U0001", typRead.UpdateNo)
+        Assert.Equal("U0001", clsMFG_CostUpdate.GetMFG_CostUpdate(lUpdateID, typConnection).UpdateNo)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataSet("SELECT COUNT(*) FROM [MFG_CostUpdateLine] WHERE [CostUpdateID] = " & lUpdateID).Tables(0).Rows(0)(0)))
+        Dim rowCost As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [CostPrice], [MaterialCost] FROM [ProductCost] WHERE [ProductID] = " & lProductID).Tables(0).Rows(0)
+        Assert.Equal(3D, CDec(rowCost("CostPrice")))
+        Assert.Equal(2.2D, CDec(rowCost("MaterialCost")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CalendarDayIsChangedOnItsOwnAndCountsItsScheduledUnits()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineID As Long = ProductionLineTests.SeedProductionLine(typConnection, "LINE1")
+        ProductionLineTests.SaveWeekCalendar(typConnection, lLineID)
+        Dim typYear As cls_MFG_ProductionLineYear = clsMFGProductionLineYear.GetMFG_ProductionLineYearList(" WHERE [ProductionLineID] = " & lLineID, typConnection)(0)
+        typYear = clsMFGProductionLineYear.GetMFG_ProductionLineYear(typYear.ID, typConnection)
+        Dim typPeriod As cls_MFG_ProductionLineCalendar = typYear._Calendar(0)
+
+        ' The period's five stored days, two units each; Wednesday is raised to three on its own.
+        Dim dtvDays As DataView = clsMFGProductionLineDay.GetMFG_ProductionLineDay_DataView(typPeriod, typYear, typConnection, 0)
+        Assert.Equal({2, 2, 2, 2, 2}, dtvDays.Cast(Of DataRowView).Select(Function(r) CInt(r("DefaultDailyQty"))).ToArray)
+        Dim typWednesday As cls_MFG_ProductionLineDay = clsMFGProductionLineDay.GetMFG_ProductionLineDay(CLng(dtvDays(2)("ID")), typConnection)
+        Assert.Equal(#1/6/2027#, typWednesday.DayDate)
+        typWednesday.DefaultDailyQty = 3
+        Assert.True(clsMFGProductionLineDay.UpdateMFG_ProductionLineDay(typWednesday, typConnection))
+        Assert.Equal(3, clsMFGProductionLineDay.GetMFG_ProductionLineDay(typWednesday.ID, typConnection).DefaultDailyQty)
+        ' Saturday is added as a working day of one unit.
+        Assert.True(clsMFGProductionLineDay.InsertMFG_ProductionLineDay(New cls_MFG_ProductionLineDay With {.ProductionLineYearID = typYear.ID, .DayDate = #1/9/2027#, .DefaultDailyQty = 1, .DefaultDailyStages = 1}, typConnection))
+        Assert.Equal(1, clsMFGProductionLineDay.GetMFG_ProductionLineDay(" WHERE [DayDate] = " & typConnection.dbcConnector.Date2SQL(#1/9/2027#), typConnection).DefaultDailyQty)
+
+        ' One unit goes on the line on Wednesday, and a cancelled one doesn't count.
+        For Each iCancelled As Integer In {0, 1}
+            Assert.True(clsMFG_ProductionSchedule.InsertMFG_ProductionSchedule(New cls_MFG_ProductionSchedule With {.ScheduleDate = #1/4/2027#, .VIN = "6T900010" & iCancelled, .RunNumber = "R1",
+                .OnLineDate = #1/6/2027#, .OffLineDate = #1/7/2027#, .OnLineSequence = 1, .AssemblyOrder = 1, .ProductionLineID = lLineID, .IsCancelled = iCancelled}, typConnection))
+        Next
+        Assert.True(clsMFGProductionLineDay.Get_ScheduledQty(typWednesday, lLineID, typConnection))
+        Assert.Equal(1, typWednesday._ScheduledQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub JobsColourRecordsAreRebuiltFromItsStepsAndOneSwitchedOff()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewReleasedJob(typConnection, lFrame, lTube)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        ' The tube is colour object 11 in material 5, colour 21; the job's tube step takes the object.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [ProductColourObjectID] = 11, [ProductMaterialID] = 5, [ProductColourID] = 21 WHERE [ID] = @Tube", New Hashtable From {{"@Tube", lTube}}))
+        Assert.True(clsMFGJobProcess.CanSubstituteProductColour(typConnection, clsProduct.GetProduct(typConnection, lTube, False, True), True))
+        ' A stale record of another colour is there from before.
+        Assert.True(clsMFGJobProductColour.InsertMFG_JobProductColour(typConnection, New cls_MFG_JobProductColour With {.JobID = typJob.ID, .ProductColourObjectID = 11, .ProductMaterialID = 5, .ProductColourID = 29}))
+
+        Dim dtsColours As DataSet = clsMFGJobProductColour.Generate_JobProductColour_FromJobProducts(typConnection, typJob, False, False)
+
+        Assert.Equal(1, dtsColours.Tables(0).Rows.Count)
+        Dim typColour As cls_MFG_JobProductColour = clsMFGJobProductColour.GetMFG_JobProductColour(" WHERE JobID = " & typJob.ID, typConnection)
+        Assert.Equal({11L, 5L, 21L}, {CLng(typColour.ProductColourObjectID), CLng(typColour.ProductMaterialID), CLng(typColour.ProductColourID)})
+        Assert.Equal(0, clsMFGJobProductColour.GetMFG_JobProductColour(" WHERE JobID = " & typJob.ID & " AND ProductColourID = 29", typConnection).ID)
+        ' Switched off on its own, then made active again as a repeated insert does.
+        typColour.Active = YesNoType.No
+        Assert.True(clsMFGJobProductColour.UpdateMFG_JobProductColour(typColour, typConnection))
+        Assert.Equal(0, CInt(clsMFGJobProductColour.GetMFG_JobProductColour(typColour.ID, typConnection).Active))
+        Assert.True(clsMFGJobProductColour.MFG_JobProductColour_MakeActive(typConnection, typColour))
+        Assert.Equal(1, CInt(clsMFGJobProductColour.GetMFG_JobProductColour(typColour.ID, typConnection).Active))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PropertySetIsChangedAndItsPropertyRenamed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lViscosityID As Long = QATests.SaveMasterProperty(typConnection, "Viscosity", 1)
+        Dim lDensityID As Long = QATests.SaveMasterProperty(typConnection, "Density", 2)
+        Dim typSet As New cls_QA_PropertySet With {.Code = "PAINT", .Description = "Paint properties"}
+        typSet.Lines.Add(New cls_QA_PropertySetLine With {.LineNo = 1, .MasterPropertyID = lViscosityID, .DisplayOrder = 1})
+        typSet.Lines.Add(New cls_QA_PropertySetLine With {.LineNo = 2, .MasterPropertyID = lDensityID, .DisplayOrder = 2})
+        Assert.True(clsQA_PropertySet.InsertQA_PropertySet(typSet, typConnection))
+
+        ' The property is renamed on its own; the set, read back, drops density and takes a new description.
+        Dim typViscosity As cls_QA_MasterProperties = clsQAMasterProperties.GetQA_MasterProperties(lViscosityID, typConnection)
+        typViscosity.Description = "Viscosity at 20C"
+        Assert.True(clsQAMasterProperties.UpdateQA_MasterProperties(typViscosity, typConnection))
+        Dim typRead As cls_QA_PropertySet = clsQA_PropertySet.GetQA_PropertySet(typSet.ID, typConnection)
+        typRead.Description = "Paint, viscosity only"
+        typRead.Lines.RemoveAll(Function(l) l.MasterPropertyID = lDensityID)
+        Assert.True(clsQA_PropertySet.UpdateQA_PropertySet(typRead, typConnection))
+
+        Dim typAgain As cls_QA_PropertySet = clsQA_PropertySet.GetQA_PropertySet(typSet.ID, typConnection)
+        Assert.Equal("Paint, viscosity only", typAgain.Description)
+        Assert.Equal({"Viscosity"}, typAgain.Lines.Select(Function(l) l._Property).ToArray)
+        Dim typRenamed As cls_QA_MasterProperties = clsQAMasterProperties.GetQA_MasterProperties(lViscosityID, typConnection)
+        Assert.Equal("Viscosity at 20C", typRenamed.Description)
+        Assert.Equal("Viscosity", typRenamed.Property)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

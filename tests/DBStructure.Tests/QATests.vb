@@ -119,7 +119,7 @@ Public Class QATests
     End Sub
 
     ''' <summary>Saves a master property (a QA characteristic such as viscosity) in the category Liquid and returns its ID, read as its caller reads it.</summary>
-    Private Shared Function SaveMasterProperty(typConnection As clsConnectionVars, sProperty As String, dDisplayOrder As Double) As Long
+    Friend Shared Function SaveMasterProperty(typConnection As clsConnectionVars, sProperty As String, dDisplayOrder As Double) As Long
         Dim lCategoryID As Long = TestDatabase.AddParam(typConnection, "QA_PROPERTY_CATEGORY_GROUP", "Liquid", 0)
         Dim typProperty As New cls_QA_MasterProperties With {.SectionText = "Physical", .CategoryText = "Liquid", .CategoryPID = lCategoryID, .Property = sProperty, .Description = sProperty & " at 25C", .DisplayOrder = dDisplayOrder}
         Assert.True(clsQAMasterProperties.InsertQA_MasterProperties(typProperty, typConnection))
