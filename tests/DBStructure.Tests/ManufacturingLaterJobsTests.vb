@@ -257,4 +257,112 @@ Public Class ManufacturingLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BillOfMaterialsIsRenamedItsComponentChangedAndFoundByTheComponent()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = FormulaTests.SeedProduct(typConnection, "TABLE"), lLeg As Long = FormulaTests.SeedProduct(typConnection, "LEG")
+        Dim typBOM As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True},
+                            New cls_MFG_BOMProcess With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lLeg, .Quantity = 4, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        Dim typOld As cls_MFG_BOM = clsBOM.GetMFG_BOM(" WHERE [MFG_BOM].[ID] = " & typBOM.ID, False, typConnection)
+        Assert.Equal("TABLE", clsBOMProcess.IsProductInActiveBOM(lLeg, False, typConnection))
+
+        ' The legs go up to six, on the component alone; the BOM read back then differs from the old one.
+        Dim typLegs As cls_MFG_BOMProcess = clsBOMProcess.GetMFG_BOMProcess(" WHERE [MFG_BOMProcess].[BOMID] = " & typBOM.ID & " AND [MFG_BOMProcess].[ProductID] = " & lLeg, typConnection)
+        typLegs.Quantity = 6
+        Assert.True(clsBOMProcess.UpdateMFG_BOMProcess(typLegs, typConnection))
+        Dim typNew As cls_MFG_BOM = clsBOM.GetMFG_BOM(" WHERE [MFG_BOM].[ID] = " & typBOM.ID, False, typConnection)
+        Assert.True(clsBOM.isBOMChanged(typNew, typOld, typConnection))
+        Assert.False(clsBOM.isBOMChanged(typNew, clsBOM.GetMFG_BOM(" WHERE [MFG_BOM].[ID] = " & typBOM.ID, False, typConnection), typConnection))
+        ' The header's notes are saved alone, then every version is renamed.
+        typNew.Notes = "Oak top"
+        Assert.True(clsBOM.UpdateMFG_BOM_Only(typNew, typConnection))
+        Assert.True(clsBOM.UpdateMFG_BOMName("TABLE", "OAK TABLE", typConnection))
+
+        Assert.Equal("OAK TABLE", clsBOM.GetBOMName(typBOM.ID, typConnection))
+        Assert.Equal("Oak top", clsBOM.GetBOMHeader(typBOM.ID, typConnection).Notes)
+        Assert.Equal(CStr(typBOM.ID), clsBOMProcess.IsProductInActiveBOM(lLeg, True, typConnection))
+        Assert.Equal("", clsBOMProcess.IsProductInActiveBOM(lTable + 100, False, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BatchCardAnswersAreCorrectedAndAnAnswerTakenOff()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        QATests.SeedUserUpdateLogTypes(typConnection)
+        Dim typLids As cls_QA_Question = QATests.SaveQuestion(typConnection, "LIDS"), typLabels As cls_QA_Question = QATests.SaveQuestion(typConnection, "LABELS")
+        Dim typAnswer As New cls_FML_QAAnswer With {.ReferenceType = eQA_ReferenceType.BatchCardStart, .BatchCardID = 5, .ProductID = 6, .WorkCentreID = 7, .ShiftID = 8, .QuestionSetID = 3, .AnswerDate = #3/2/2027 7:00:00 AM#}
+        Assert.True(clsFMLQAAnswer.InsertFML_QAAnswer(typAnswer, typConnection))
+        Dim typLidsLine As New cls_FML_QAAnswerLine With {.FML_QAAnswerID = typAnswer.ID, .QuestionID = typLids.ID, .Question = typLids.Question, .AnswerType = 1, .AnswerText = "Yes", .AnswerNumber = 1}
+        Dim typLabelsLine As New cls_FML_QAAnswerLine With {.FML_QAAnswerID = typAnswer.ID, .QuestionID = typLabels.ID, .Question = typLabels.Question, .AnswerType = 1, .AnswerText = "Yes", .AnswerNumber = 1}
+        Assert.True(clsFMLQAAnswerLine.InsertFML_QAAnswerLine(typLidsLine, typConnection))
+        Assert.True(clsFMLQAAnswerLine.InsertFML_QAAnswerLine(typLabelsLine, typConnection))
+
+        ' The answers are taken again later: the lids were not on, and the labels question is taken off.
+        typAnswer.AnswerDate = #3/2/2027 9:00:00 AM#
+        Assert.True(clsFMLQAAnswer.UpdateFML_QAAnswer(typAnswer, typConnection))
+        Dim typRead As cls_FML_QAAnswerLine = clsFMLQAAnswerLine.GetFML_QAAnswerLine(typLidsLine.ID, typConnection)
+        typRead.AnswerText = "No"
+        typRead.AnswerNumber = 0
+        typRead._IsChanged = YesNoType.Yes
+        Assert.True(clsFMLQAAnswerLine.UpdateFML_QAAnswerLine(typRead, #3/2/2027 9:00:00 AM#, typConnection))
+        Assert.True(clsFMLQAAnswerLine.DeleteFML_QAAnswerLine("[ID] = " & typLabelsLine.ID, typConnection))
+
+        Assert.Equal(#3/2/2027 9:00:00 AM#, clsFMLQAAnswer.GetFML_QAAnswer(typAnswer.ID, typConnection).AnswerDate)
+        Dim lstLines As List(Of cls_FML_QAAnswerLine) = clsFMLQAAnswerLine.GetFML_QAAnswerLines(" WHERE [FML_QAAnswerID] = " & typAnswer.ID, typConnection)
+        Assert.Equal({"No"}, lstLines.Select(Function(l) l.AnswerText).ToArray)
+        ' Each change is logged as an update: the header's and the lids line's.
+        Dim dtLog As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ReferenceID] FROM [UserUpdateLog] WHERE [UserUpdateTypeID] IN (SELECT [ID] FROM [Param] WHERE [Param] = 'USER_UPDATE_LOG_TYPE' AND [NumField1] = " & CInt(eUserUpdateType.UpdateSaved) & ") ORDER BY [ID]").Tables(0)
+        Assert.Equal({typAnswer.ID, typLidsLine.ID}, dtLog.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FormulasSecondWorkCentreIsMadeItsDefaultByAChange()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, FormulaTests.SeedProduct(typConnection, "PAINT"), FormulaTests.SeedProduct(typConnection, "RESIN"), FormulaTests.SeedProduct(typConnection, "SOLVENT"), 0D)
+        Dim typMixer As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixer", .NoShifts = 1, .HoursDay = 8}
+        Dim typTank As New cls_MFG_WorkCentre With {.Code = "TANK", .Description = "Big tank", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typMixer, typConnection))
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typTank, typConnection))
+        Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(New cls_FML_FMWorkCentre With {.FormulaID = typFormula.ID, .WorkCentreID = typMixer.ID, .MaxQuantity = 500, .IsDefault = YesNoType.Yes}, typConnection))
+        Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(New cls_FML_FMWorkCentre With {.FormulaID = typFormula.ID, .WorkCentreID = typTank.ID, .MaxQuantity = 2000, .IsDefault = YesNoType.No}, typConnection))
+
+        ' The tank's row, read back, takes a larger maximum and becomes the default.
+        Dim typTankRow As cls_FML_FMWorkCentre = clsFMWorkCentre.GetFML_FMWorkCentre(" WHERE [FML_FMWorkCentre].[WorkCentreID] = " & typTank.ID, typConnection)
+        typTankRow.MaxQuantity = 2500
+        typTankRow.IsDefault = YesNoType.Yes
+        Assert.True(clsFMWorkCentre.UpdateFML_FMWorkCentre(typTankRow, typConnection))
+
+        Dim typDefault As cls_FML_FMWorkCentre = clsFMWorkCentre.GetFML_FMWorkCentre(clsFMWorkCentre.GetFMWorkCentreID(typFormula.ID, typConnection), typConnection, True)
+        Assert.Equal("TANK", typDefault._WorkCentre.Code)
+        Assert.Equal(2500.0, typDefault.MaxQuantity)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataSet("SELECT COUNT(*) FROM [FML_FMWorkCentre] WHERE [IsDefault] = 1").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PickedQuantityTakenBackComesOffTheLatestLoadsFirst()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Two loads of 50 picked for the parts-used line 7, none used yet.
+        For iSequence As Integer = 1 To 2
+            Assert.True(clsBatchCardLoadSeq.InsertFML_BatchCardLoadSeq(New cls_FML_BatchCardLoadSeq With {.BatchCardPartsUsedID = 7, .Sequence = iSequence, .SeqPickedQty = 50, .Quantity = 50}, typConnection))
+        Next
+
+        ' 60 are put back: the second load goes, and 10 come off the first.
+        Assert.True(clsBatchCardLoadSeq.SavePickedQtyAlterIntoSequence(New cls_FML_BatchCardPartsUsed With {.ID = 7, .PickedQty = -60}, typConnection))
+
+        Dim typFirst As cls_FML_BatchCardLoadSeq = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(" WHERE [BatchCardPartsUsedID] = 7 AND [Sequence] = 1", typConnection)
+        Dim typSecond As cls_FML_BatchCardLoadSeq = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(" WHERE [BatchCardPartsUsedID] = 7 AND [Sequence] = 2", typConnection)
+        Assert.Equal({40D, 40D}, {typFirst.SeqPickedQty, typFirst.Quantity})
+        Assert.Equal(YesNoType.No, typFirst.ThisLoadComplete)
+        Assert.Equal({0D, 0D}, {typSecond.SeqPickedQty, typSecond.Quantity})
+        Assert.Equal(YesNoType.Yes, typSecond.ThisLoadComplete)
+        ' 15 more picked go onto the latest load.
+        Assert.True(clsBatchCardLoadSeq.SavePickedQtyAlterIntoSequence(New cls_FML_BatchCardPartsUsed With {.ID = 7, .PickedQty = 15}, typConnection))
+        Assert.Equal(15D, clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(typSecond.ID, typConnection).Quantity)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -10,7 +10,7 @@ Public Class QATests
     End Function
 
     ''' <summary>Saves a yes/no question with the given code and returns it.</summary>
-    Private Shared Function SaveQuestion(typConnection As clsConnectionVars, sCode As String) As cls_QA_Question
+    Friend Shared Function SaveQuestion(typConnection As clsConnectionVars, sCode As String) As cls_QA_Question
         Dim typQuestion As New cls_QA_Question With {.Code = sCode, .Question = sCode & "?", .AnswerType = 1, .AnswerRequiredFlag = YesNoType.Yes}
         Assert.True(clsQA_Question.InsertQA_Question(typQuestion, typConnection))
         Return typQuestion
@@ -84,7 +84,7 @@ Public Class QATests
     End Sub
 
     ''' <summary>The parameters the user update log looks its reference and update types up in.</summary>
-    Private Shared Sub SeedUserUpdateLogTypes(typConnection As clsConnectionVars)
+    Friend Shared Sub SeedUserUpdateLogTypes(typConnection As clsConnectionVars)
         TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QA_ANSWERS", eUserUpdateReferenceType.FML_QA_AnswersHeader)
         TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QA_ANSWERS_LINE", eUserUpdateReferenceType.FML_QA_AnswersLine)
         TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_TYPE", "CREATED", eUserUpdateType.Created)
