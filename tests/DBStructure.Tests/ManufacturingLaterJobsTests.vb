@@ -1,7 +1,7 @@
 Imports DBConnector
 
 ''' <summary>Manufacturing's later jobs reached from their own public calls: formula versions, production line groups and cycles, batch card staff and more, on the stand-in database.</summary>
-Public Class ManufacturingLaterJobsTests
+Partial Public Class ManufacturingLaterJobsTests
 
     <Fact>
     Public Sub FormulaVersionIsMadeDefaultSwitchedOffAndItsPrototypeCleared()
