@@ -200,4 +200,177 @@ Public Class FinanceLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ReceiptsAdjustmentsAreLoadedIntoTheScreenAndTotalledFromIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lBankFeeID As Long = AddParam(typConnection, "PAYMENT_ADJUSTMENT_TYPE", "FEE", 1)
+        Dim lRoundingID As Long = AddParam(typConnection, "PAYMENT_ADJUSTMENT_TYPE", "ROUND", 2)
+        Dim lstAdjustments As New List(Of cls_PaymentAdjustments) From {New cls_PaymentAdjustments With {.ReferenceType = ePaymentAdjustmentRefType.Debtor_CashReceipt, .AdjustmentTypeID = lBankFeeID, .Amount = 2.5},
+                                                                         New cls_PaymentAdjustments With {.ReferenceType = ePaymentAdjustmentRefType.Debtor_CashReceipt, .AdjustmentTypeID = lRoundingID, .Amount = 0.05, .Additional = DBConnector.YesNoType.Yes}}
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsPaymentAdjustments.SaveAdjustments(9, ePaymentAdjustmentRefType.Debtor_CashReceipt, lstAdjustments, typConnection))
+        Assert.True(clsPaymentAdjustments.SaveAdjustments(9, ePaymentAdjustmentRefType.Creditor_Payment, New List(Of cls_PaymentAdjustments) From {New cls_PaymentAdjustments With {.AdjustmentTypeID = lBankFeeID, .Amount = 7}}, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+        ' The receipt screen's adjustments grid, without the additional option, in the display formats the program loads at start (one table for the process, put back after).
+        Dim hstFormats As Hashtable = typConnection.chlHandler.Language.Formats
+        typConnection.chlHandler.Language.Formats = New Hashtable From {{"Currency", "#,##0.00"}}
+        Try
+            Dim grdGrid As New ICSGrid.StdGrid With {.BindingContext = New System.Windows.Forms.BindingContext}
+            Assert.True(New clsPaymentAdjustments().SetTableStyle_Adjustments(grdGrid, Nothing, Nothing, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Assert.True(clsPaymentAdjustments.LoadAdjustmentsToGrid(grdGrid, 9, ePaymentAdjustmentRefType.Debtor_CashReceipt, typConnection))
+            Assert.Equal({"FEE", "ROUND"}, CType(grdGrid.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) CStr(r("Code"))).OrderBy(Function(s) s).ToArray())
+            Dim decTotal, decAdditional, decNormal As Decimal
+            Assert.True(clsPaymentAdjustments.GetTotalAdjustmentsAmount(grdGrid, decTotal, decAdditional, decNormal, typConnection), typConnection.chlHandler.GetMessageHistory())
+            ' Without the option every adjustment is a normal one.
+            Assert.Equal(2.55D, decTotal)
+            Assert.Equal(0D, decAdditional)
+            Assert.Equal(2.55D, decNormal)
+            ' A receipt not yet saved starts with no adjustments.
+            Assert.True(clsPaymentAdjustments.LoadAdjustmentsToGrid(grdGrid, 0, ePaymentAdjustmentRefType.Debtor_CashReceipt, typConnection))
+            Assert.True(clsPaymentAdjustments.GetTotalAdjustmentsAmount(grdGrid, decTotal, decAdditional, decNormal, typConnection))
+            Assert.Equal(0D, decTotal)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            typConnection.chlHandler.Language.Formats = hstFormats
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptsWithholdingTaxIsLoadedIntoTheScreenAndAnInvoicesRowTakenOut()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTaxID As Long = AddParam(typConnection, "WTAX", "WHT3", 3)
+        Dim lstTaxes As New List(Of cls_FMS_WithholdingTax) From {New cls_FMS_WithholdingTax With {.RefType = eWTReferenceType.Debtor_CashReceipt, .TaxID = lTaxID, .TaxRate = 3, .WTAmount = 3, .PaymentAmount = 100, .InvoiceID = 41},
+                                                                   New cls_FMS_WithholdingTax With {.RefType = eWTReferenceType.Debtor_CashReceipt, .TaxID = lTaxID, .TaxRate = 3, .WTAmount = 1.5, .PaymentAmount = 50, .InvoiceID = 42}}
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsWithholdingTax.SaveWithholdingTax(True, 9, eWTReferenceType.Debtor_CashReceipt, lstTaxes, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+        Dim grdGrid As New ICSGrid.StdGrid
+
+        Assert.True(clsWithholdingTax.LoadWithholdingTaxToGrid(grdGrid, 9, eWTReferenceType.Debtor_CashReceipt, typConnection))
+        Dim dtvTaxes As DataView = CType(grdGrid.DataSource, DataView)
+        Assert.Equal({41L, 42L}, dtvTaxes.Cast(Of DataRowView).Select(Function(r) CLng(r("InvoiceID"))).OrderBy(Function(l) l).ToArray())
+        Assert.Equal("WHT3", dtvTaxes(0)("TaxCode").ToString())
+        ' Taking invoice 41 off the receipt takes its row out; an invoice without a row leaves the rest.
+        Assert.True(clsWithholdingTax.DeleteRowFromGrid(grdGrid, 41, typConnection))
+        Assert.True(clsWithholdingTax.DeleteRowFromGrid(grdGrid, 77, typConnection))
+        Assert.Equal(42L, CLng(Assert.Single(dtvTaxes.Cast(Of DataRowView))("InvoiceID")))
+        Assert.True(clsWithholdingTax.LoadWithholdingTaxToGrid(grdGrid, 10, eWTReferenceType.Debtor_CashReceipt, typConnection))
+        Assert.Equal(0, CType(grdGrid.DataSource, DataView).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OutsideWarehouseIsAdvisedOfDeliveredOrCancelledPickupsAndCustomerOrders()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ML_Messages] ([Code], [LanguageID], [Message]) VALUES ('CancelCustomerOrder_3', @Language, 'Order cancelled')",
+                                                       New Hashtable From {{"@Language", typConnection.chlHandler.Language.CurrentLanguageID}}))
+        Assert.True(clsGMStockTransactionRequest.InsertGM_StockTransactionRequest(New cls_GM_StockTransactionRequest With {.BatchNo = "B20", .LineNumber = 1, .MessageType = "S", .ConsignmentID = 31, .ProductCode = "BOLT10", .TransactionQty = 4}, typConnection))
+        Assert.True(clsGMStockTransactionRequest.InsertGM_StockTransactionRequest(New cls_GM_StockTransactionRequest With {.BatchNo = "B21", .LineNumber = 2, .MessageType = "O", .CustomerOrderNo = "CO-8", .ProductCode = "NUT5", .TransactionQty = 6}, typConnection))
+        Dim lOrderRequestID As Long = clsGMStockTransactionRequest.GetGM_StockTransactionRequest(" WHERE [BatchNo] = 'B21'", typConnection).ID
+        AddRow(typConnection, "CustomerOrderLine", "[CustomerOrderID], [TransactionRequestID]", 8, lOrderRequestID)
+
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsGMStockTransactionAdvice.AddPickupAdvice(31, True, typConnection))
+        Assert.True(clsGMStockTransactionAdvice.AddPickupAdvice(31, False, typConnection))
+        Assert.True(clsGMStockTransactionAdvice.AddPickupAdvice(32, True, typConnection))
+        Assert.True(clsGMStockTransactionAdvice.AddCustomerOrderAdvice(8, True, typConnection))
+        Assert.True(clsGMStockTransactionAdvice.AddCustomerOrderAdvice(8, False, typConnection))
+        ' The order's cancellation is advised once.
+        Assert.True(clsGMStockTransactionAdvice.AddCustomerOrderAdvice(8, False, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Dim dtaAdvices As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [MessageType], [BatchNo], [TransactionQty], [Comments] FROM [GM_StockTransactionAdvice] ORDER BY [ID]")
+        Assert.Equal({"F", "G", "D", "E"}, dtaAdvices.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MessageType"))).ToArray())
+        Assert.Equal({"B20", "B20", "B21", "B21"}, dtaAdvices.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("BatchNo"))).ToArray())
+        Assert.Equal({4.0, 4.0, 6.0, 6.0}, dtaAdvices.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("TransactionQty"))).ToArray())
+        Assert.Equal("Order cancelled", CStr(dtaAdvices.Rows(3)("Comments")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CarriersInvoiceIsSavedWithItsManifestsContainersAndListsThemWithTheManifest()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+        Dim lCreditorID As Long = AddRow(typConnection, "Creditor", "[Code], [Name]", "C010", "Harbour Haulage")
+        Dim lManifestID As Long = AddRow(typConnection, "TMS_Manifest", "[ManifestNumber], [CarrierInvoiceRef], [CarrierCost]", "M0042", "HH-881", 450)
+        Dim typInvoice As New cls_FMS_CreditorInvoice With {.CreditorID = lCreditorID, .InvoiceRef = "HH-881", .InvoiceDate = #3/5/2026#, .DueDate = #4/4/2026#, .GrossAmount = 450, .NettAmount = 450, .ExchangeRate = 1, ._AutoInvoiceNo = True}
+        typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .Description = "Cartage", .Amount = 450}}
+        typInvoice.InvoiceContainers.Add(New cls_FMS_CreditorInvoiceContainer With {.ManifestID = lManifestID, .ContainerNo = "TCLU1234567"})
+        typInvoice.InvoiceContainers.Add(New cls_FMS_CreditorInvoiceContainer With {.ManifestID = lManifestID, .ContainerNo = "MSCU7654321"})
+
+        Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim dtvContainers As DataView = clsCreditorInvoiceContainer.GetCreditorInvoiceContainers(typInvoice.ID, typConnection)
+        Assert.Equal({"MSCU7654321", "TCLU1234567"}, dtvContainers.Cast(Of DataRowView).Select(Function(r) CStr(r("ContainerNo"))).OrderBy(Function(s) s).ToArray())
+        Assert.Equal("M0042", dtvContainers(0)("ManifestNumber").ToString())
+        Assert.Equal(450D, CDec(dtvContainers(0)("CarrierCost")))
+        ' Saving the invoice again with one container replaces the list.
+        typInvoice.InvoiceContainers.RemoveAt(1)
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsCreditorInvoiceContainer.SaveCreditorInvoiceContainers(typInvoice, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+        Assert.Equal("TCLU1234567", CStr(Assert.Single(clsCreditorInvoiceContainer.GetCreditorInvoiceContainers(typInvoice.ID, typConnection).Cast(Of DataRowView))("ContainerNo")))
+        Assert.Empty(clsCreditorInvoiceContainer.GetCreditorInvoiceContainers(typInvoice.ID + 1, typConnection).Cast(Of DataRowView))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SupplierInvoicesPurchaseOrderLinkIsChangedAndFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOrderID As Long = AddRow(typConnection, "PurchaseOrder", "[OrderNo]", "PO-1")
+        Assert.True(clsCreditorInvoicePurchaseOrder.InsertFMS_CreditorInvoicePurchaseOrder(New cls_FMS_CreditorInvoicePurchaseOrder With {.CreditorInvoiceID = 5, .PurchaseOrderID = lOrderID, .Amount = 100}, typConnection))
+        Dim typLink As cls_FMS_CreditorInvoicePurchaseOrder = clsCreditorInvoicePurchaseOrder.GetFMS_CreditorInvoicePurchaseOrder(" WHERE [CreditorInvoiceID] = 5", typConnection)
+
+        typLink.Amount = 250
+        Assert.True(clsCreditorInvoicePurchaseOrder.UpdateFMS_CreditorInvoicePurchaseOrder(typLink, typConnection))
+        Dim typRead As cls_FMS_CreditorInvoicePurchaseOrder = clsCreditorInvoicePurchaseOrder.GetFMS_CreditorInvoicePurchaseOrder(typLink.ID, typConnection)
+        Assert.Equal(250D, typRead.Amount)
+        Assert.Equal(lOrderID, typRead.PurchaseOrderID)
+        Assert.Equal(1, clsCreditorInvoicePurchaseOrder.GetFMS_CreditorInvoicePurchaseOrderDataSet(" WHERE [PurchaseOrderID] = " & lOrderID, typConnection).Tables(0).Rows.Count)
+        Assert.Equal(0, clsCreditorInvoicePurchaseOrder.GetFMS_CreditorInvoicePurchaseOrderDataSet(" WHERE [CreditorInvoiceID] = 6", typConnection).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub HeadOfficeRemapsAChildsAccountAndTheChildsAccountNeedsNoMoreApproval()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sChildFile As String = TestDatabase.CreateDatabase()
+        Dim typChildConnection As clsConnectionVars = TestDatabase.Connect(sChildFile)
+        Dim lChildAccountID As Long = AddRow(typChildConnection, "FMS_Account", "[RequiresApproval]", 1)
+        Dim lOtherChildAccountID As Long = AddRow(typChildConnection, "FMS_Account", "[RequiresApproval]", 1)
+        Assert.True(clsChildAccountMapping.InsertChildAccountMapping(New cls_ChildAccountMapping With {.CompanyChildID = 2, .ChildAccountID = lChildAccountID, .ChildAccountCode = "6100", .ChildAccountDesc = "Freight", .AccountID = 10}, typConnection))
+        Dim typMapping As cls_ChildAccountMapping = clsChildAccountMapping.GetChildAccountMapping(" WHERE [ChildAccountID] = " & lChildAccountID, typConnection)
+        typMapping.ChildAccountDesc = "Freight inwards"
+        Assert.True(clsChildAccountMapping.UpdateChildAccountMapping(typMapping, typConnection))
+        typMapping = clsChildAccountMapping.GetChildAccountMapping(" WHERE [ChildAccountID] = " & lChildAccountID, typConnection)
+        Assert.Equal("Freight inwards", typMapping.ChildAccountDesc)
+        typMapping._OrigAccountID = typMapping.AccountID
+        typMapping.AccountID = 11
+        Dim typChild As New cls_CompanyChild With {.CompanyCode = "NZ", .IPAddress = "localhost", .DatabaseName = sChildFile}
+
+        Assert.True(clsChildAccountMapping.SaveChildAccountMapping(typChild, New List(Of cls_ChildAccountMapping) From {typMapping}, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(11L, clsChildAccountMapping.GetChildAccountMapping(" WHERE [ChildAccountID] = " & lChildAccountID, typConnection).AccountID)
+        Dim dtaChildAccounts As DataTable = typChildConnection.dbcConnector.GetDataTable("SELECT [RequiresApproval] FROM [FMS_Account] ORDER BY [ID]")
+        Assert.Equal({0, 1}, dtaChildAccounts.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("RequiresApproval"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AssetsMonthOfDepreciationIsOverriddenByHandAndFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsAssetDepreciation.InsertAMS_Depreciation(New cls_AMS_Depreciation With {.AssetID = 4, .TranDate = #1/31/2026#, .DeprDate = #1/31/2026#, .GLYearID = 1, .GLPeriodID = 1, .BookDepr = 20, .TaxDepr = 25}, typConnection))
+        Dim typDepr As cls_AMS_Depreciation = clsAssetDepreciation.GetAMS_Depreciation(" WHERE [AssetID] = 4", typConnection)
+
+        typDepr.BookDepr = 18.5
+        typDepr.BookOverride = DBConnector.YesNoType.Yes
+        Assert.True(clsAssetDepreciation.UpdateAMS_Depreciation(typDepr, typConnection))
+        Dim typRead As cls_AMS_Depreciation = clsAssetDepreciation.GetAMS_Depreciation(typDepr.ID, typConnection)
+        Assert.Equal(18.5, typRead.BookDepr)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.BookOverride)
+        Assert.Equal(25.0, typRead.TaxDepr)
+        Assert.Equal(#1/31/2026#, typRead.DeprDate)
+        Assert.Equal(0L, clsAssetDepreciation.GetAMS_Depreciation(typDepr.ID + 1, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
