@@ -373,4 +373,120 @@ Public Class FinanceLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SuppliersBankDetailsAreCheckedBeforeAnElectronicPayment()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEFTID As Long = AddParam(typConnection, "PAYMENT_TYPE", "EFT", ePaymentType.EFT_Manual)
+        Dim lChequeTypeID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CHQ", ePaymentType.Cheque_Manual)
+        Dim typNoBank As New cls_Creditor With {.Code = "C001", .Name = "Bolt Supplies", .PaymentTypeID = lEFTID}
+        Dim typWithBank As New cls_Creditor With {.Code = "C002", .Name = "Nut Traders", .PaymentTypeID = lEFTID, .BSB = "062000", .AccountNo = "10001000", .AccountName = "Nut Traders"}
+
+        Assert.True(clsCreditor.ValidateBankDetail(0, typWithBank, lEFTID, typConnection))
+        ' Paid by cheque this time, the supplier needs no bank details.
+        Assert.True(clsCreditor.ValidateBankDetail(0, typNoBank, lEFTID, typConnection, lChequeTypeID))
+        Assert.True(clsCreditorPayment.IsValidBSB(New System.Windows.Forms.TextBox With {.Text = "062000"}, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' Without bank details, or with a branch number in another form, the user is told.
+        Assert.False(clsCreditor.ValidateBankDetail(0, typNoBank, lEFTID, typConnection))
+        Assert.Contains("CreditorBankDetail_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.False(clsCreditorPayment.IsValidBSB(New System.Windows.Forms.TextBox With {.Text = "062-000"}, typConnection))
+        Assert.Contains("frmPromptPayment_9", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub WarehousesGLLocationAndMatrixEntryAreFoundByTheWarehouse()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "MEL")
+        Dim lMatrixNameID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "WAREHOUSE_LOCATION", 1)
+        Dim lWarehouseTableID As Long = AddParam(typConnection, "MATRIX_TABLE", "WAREHOUSE", 1)
+        Dim typMatrix As New cls_GLMatrix
+        With typMatrix.GLMatrix
+            .GLMatrixCodeID = lMatrixNameID
+            .GLMatrixTableTypeID_1 = lWarehouseTableID
+            .GLMatrixTableID_1 = 4
+            .GLMatrixDetail = New cls_GLMatrixDetail With {.LocationID = lLocationID}
+        End With
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsGLMatrix.InsertGLMatrix(typMatrix, typConnection)), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(lLocationID, clsGLMatrix.GetGLLocationID_FromWarehouseID(4, typConnection))
+        Assert.Equal(0L, clsGLMatrix.GetGLLocationID_FromWarehouseID(5, typConnection))
+        Dim lHeaderID As Long = clsGLMatrix.GetGLMatrixHeaderID_JustHeader(typMatrix, typConnection)
+        Assert.Equal(CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [GLMatrixHeader]").Rows(0)(0)), lHeaderID)
+        typMatrix.GLMatrix.GLMatrixTableID_1 = 5
+        Assert.Equal(0L, clsGLMatrix.GetGLMatrixHeaderID_JustHeader(typMatrix, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DraftSupplierPaymentIsCommittedUnderTheNextPaymentNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
+        AddAutoNumber(typConnection, "PRE_CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "FolioNo", "PF")
+        Dim lCreditorID As Long = AddRow(typConnection, "Creditor", "[Code], [Name]", "C001", "Bolt Supplies")
+        Dim typDraft As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/12/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .BatchReferenceNo = ""}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPaymentsHeader.GetSQL_Insert_FMS_CreditorPaymentsHeader(typDraft, True, False, typConnection)))
+        Dim lPaymentID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_CreditorPaymentsHeader]").Rows(0)(0))
+        Dim typPayment As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
+        typPayment.PaymentReference = "EFT 12"
+
+        Assert.True(clsCreditorPaymentsHeader.Update_FMS_CreditorPaymentsHeader(typPayment, True, typConnection))
+        Dim typSaved As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
+        Assert.Equal("PF0001", typSaved.FolioNo)
+        Assert.Equal("EFT 12", typSaved.PaymentReference)
+        Assert.Equal("", typSaved.PaymentNo)
+        Assert.True(clsCreditorPaymentsHeader.Update_FMS_CreditorPaymentsHeader(typSaved, False, typConnection))
+        Dim typCommitted As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
+        Assert.Equal("CP0001", typCommitted.PaymentNo)
+        Assert.Equal("", typCommitted.FolioNo)
+        Assert.Equal(40D, CDec(typCommitted.TotalAmount))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub GLMappingOfAnExportTypeIsSavedChangedAndItsTypeFoundByItsCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTypeID As Long = AddParam(typConnection, "GL_MAPPING_TYPE", "OUTSIDE", 1)
+        Assert.Equal(lTypeID, clsGLMappingHeader.GetGLMappingCodeIDFromParam(" WHERE [Param] = 'GL_MAPPING_TYPE' AND [Code] = 'OUTSIDE'", typConnection).ID)
+        Assert.Equal(0L, clsGLMappingHeader.GetGLMappingCodeIDFromParam(" WHERE [Param] = 'GL_MAPPING_TYPE' AND [Code] = 'OTHER'", typConnection).ID)
+
+        Assert.True(clsGLMappingHeader.InsertFMS_GL_MappingHeader(New cls_FMS_GLMappingHeader With {.GLMappingTypeID = lTypeID, .TypeDescription = "Outside ledger", .LastUpdatedByID = 3}, typConnection))
+        Dim typMapping As cls_FMS_GLMappingHeader = clsGLMappingHeader.GetFMS_GL_MappingHeader(" WHERE [GLMappingTypeID] = " & lTypeID, typConnection)
+        typMapping.Notes = "Monthly export"
+        Assert.True(clsGLMappingHeader.UpdateFMS_GL_MappingHeader(typMapping, typConnection))
+        Dim typRead As cls_FMS_GLMappingHeader = clsGLMappingHeader.GetFMS_GL_MappingHeader(typMapping.ID, typConnection)
+        Assert.Equal("Monthly export", typRead.Notes)
+        Assert.Equal("Outside ledger", typRead.TypeDescription)
+        Assert.Equal(3L, typRead.LastUpdatedByID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorJournalsChosenForUpdateAreEachPostedToTheDebtorsLedger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order PayablesTests adds them: clsDebtorJournalUpdate keeps their IDs for the process.
+        Dim lYearID As Long
+        Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
+        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
+        Dim lDebtorID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName], [CurrentBalance]", "D001", "Acme Stores", 0)
+        Dim lEnteredID As Long = clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection)
+        Const sColumns As String = "[JournalNo], [DebtorID], [Amount], [JournalDate], [DueDate], [StatusID], [ExchangeRate]"
+        Dim lFirstID As Long = AddRow(typConnection, "FMS_DebtorJournal", sColumns, "DJ0001", lDebtorID, 25, #3/12/2026#, #4/11/2026#, lEnteredID, 1)
+        Dim lSecondID As Long = AddRow(typConnection, "FMS_DebtorJournal", sColumns, "DJ0002", lDebtorID, 40, #3/13/2026#, #4/12/2026#, lEnteredID, 1)
+        Dim dtlChosen As New DataTable
+        dtlChosen.Columns.Add("ID", GetType(Long))
+        dtlChosen.Rows.Add(lFirstID)
+        dtlChosen.Rows.Add(lSecondID)
+
+        Assert.True(clsDebtorJournalUpdate.GenerateJournalUpdate(dtlChosen, typConnection))
+
+        Dim lUpdatedID As Long = clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection)
+        Assert.Equal(lUpdatedID, clsDebtorJournal.GetFMS_DebtorJournal(lFirstID, typConnection).StatusID)
+        Assert.Equal(lUpdatedID, clsDebtorJournal.GetFMS_DebtorJournal(lSecondID, typConnection).StatusID)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorTransaction] WHERE [DebtorID] = " & lDebtorID).Rows.Count)
+        Assert.Equal(65.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.False(clsDebtorJournalUpdate.GenerateJournalUpdate(Nothing, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -87,7 +87,7 @@ Public Class PayablesTests
     End Sub
 
     ''' <summary>Opens GL year 2026 and its period 202603 for every ledger; returns the period's ID and the year's.</summary>
-    Private Shared Function OpenMarch2026(ByVal typConnection As clsConnectionVars, ByRef lYearID As Long) As Long
+    Friend Shared Function OpenMarch2026(ByVal typConnection As clsConnectionVars, ByRef lYearID As Long) As Long
         Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Year] ([Name], [StartDate], [EndDate], [NoOfPeriods], [LastUpdated]) VALUES ('2026', '2026-01-01', '2026-12-31', 12, '2026-01-01')"))
         lYearID = typConnection.dbcConnector.Identity()
