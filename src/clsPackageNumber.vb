@@ -715,9 +715,9 @@ Public Class clsPackageNumber
         Try
             Dim lstPalletNumbers As List(Of Long)
             Dim typProdAltUOM As New cls_ProdAltUOM
-            Dim lAltUOMType As Long = typConnection.prmParameters.GetParamID("UOM_TYPE", ManPar.SearchParam_Types.ID,
+            Dim lAltUOMType As Long = typConnection.prmParameters.GetParamID("UOM_TYPE", ManPar.SearchParam_Types.NumField1,
                                                                         1, ManPar.SearchParam_SortByTypes.ID)
-            Dim lAlternativeUOM As Long = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManPar.SearchParam_Types.ID, lAltUOMType, ManPar.SearchParam_SortByTypes.ID)
+            Dim lAlternativeUOM As Long = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManPar.SearchParam_Types.NumField1, lAltUOMType, ManPar.SearchParam_SortByTypes.ID)
             Dim decPalletQty As Decimal
             If lAlternativeUOM > 0 Then typProdAltUOM = clsProdAltUOM.GetProdAltUOM(typConnection, lPrincipalID, lProductID, lAlternativeUOM)
             If typProdAltUOM.ConversionQty > 0 Then

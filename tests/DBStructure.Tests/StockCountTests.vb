@@ -2,7 +2,7 @@
 Public Class StockCountTests
 
     ''' <summary>Seeds the STOCKTAKE_STATUS rows (NumField1 = eStocktakeStatus) and returns their Param IDs by status.</summary>
-    Private Shared Function SeedStatuses(typConnection As clsConnectionVars) As Dictionary(Of eStocktakeStatus, Long)
+    Friend Shared Function SeedStatuses(typConnection As clsConnectionVars) As Dictionary(Of eStocktakeStatus, Long)
         Dim dicStatus As New Dictionary(Of eStocktakeStatus, Long)
         For Each eStatus As eStocktakeStatus In [Enum].GetValues(GetType(eStocktakeStatus))
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCKTAKE_STATUS', @Code, @Code, @Num)", New Hashtable From {{"@Code", eStatus.ToString()}, {"@Num", CInt(eStatus)}}))
@@ -242,7 +242,7 @@ Public Class StockCountTests
     End Sub
 
     ''' <summary>A warehouse with an area, bin A-01 in it and 10 of a grouped product there. Returns {warehouse, bin, product, batch bin}.</summary>
-    Private Shared Function SeedTenToCount(typConnection As clsConnectionVars) As Long()
+    Friend Shared Function SeedTenToCount(typConnection As clsConnectionVars) As Long()
         Dim lIDs(3) As Long
         With typConnection.dbcConnector
             Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "HARDWARE", 0)

@@ -163,4 +163,77 @@ Public Class WarehouseLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ARegeneratedStocktakeTakesTheBinsStockAgainAndOrdersOfItsProductNameIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = StockCountTests.SeedStatuses(typConnection)
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
+        Dim typStocktake As New cls_Stocktake With {.Description = "Full count", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .IsFullWarehouseStocktake = DBConnector.YesNoType.Yes, .DateCreated = Now}
+        Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [SOHQty] = 12 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(3)}}))
+        typStocktake = clsStocktake.GetStocktake(typStocktake.ID, False, typConnection)
+        typStocktake.Description = "Full count again"
+
+        Assert.True(clsStocktake.UpdateStocktake(typStocktake, False, False, typConnection))
+
+        Assert.Equal("Full count again", clsStocktake.GetStocktake(typStocktake.ID, False, typConnection).Description)
+        Assert.Equal(12D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQty] FROM [StocktakeLine] WHERE [StocktakeID] = " & typStocktake.ID).Tables(0).Rows.Cast(Of DataRow).Single()(0)))
+        Assert.Equal(1D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lIDs(3)).Tables(0).Rows(0)(0)))
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [StockOrderLine] ([StockOrderID], [ProductID]) VALUES (31, @ProductID)", New Hashtable From {{"@ProductID", lIDs(2)}}))
+            Assert.True(.ExecSQL("INSERT INTO [CustomerOrderLine] ([CustomerOrderID], [ProductID]) VALUES (41, @ProductID)", New Hashtable From {{"@ProductID", lIDs(2)}}))
+        End With
+        Assert.Equal("ST0001", clsStocktake.StockOrder_InStockTakeNo(lIDs(0), 31, typConnection))
+        Assert.Equal("ST0001", clsStocktake.CustomerOrder_InStockTakeNo(lIDs(0), 41, typConnection))
+        Assert.Equal("", clsStocktake.StockOrder_InStockTakeNo(lIDs(0), 32, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub LeftoverStocktakeFlagsAreClearedOnlyWhenNoStocktakeHoldsTheWarehouse()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = StockCountTests.SeedStatuses(typConnection)
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        Dim colWarehouse As New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@StatusID", dicStatus(eStocktakeStatus.Generated)}}
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [InStockTake] = 1 WHERE [WarehouseID] = @WarehouseID", colWarehouse))
+            Assert.True(.ExecSQL("UPDATE [WMS_Warehouse] SET [InStocktake] = 1 WHERE [ID] = @WarehouseID", colWarehouse))
+            Assert.True(.ExecSQL("INSERT INTO [Stocktake] ([Description], [WarehouseID], [StocktakeStatusID]) VALUES ('Open count', @WarehouseID, @StatusID)", colWarehouse))
+        End With
+        Dim lStocktakeID As Long = typConnection.dbcConnector.Identity
+
+        Assert.True(clsStocktake.ResetIncorrectStocktakeFlags(typConnection, lIDs(0)))
+        Assert.True(clsWarehouse.InStockTake(lIDs(0), typConnection))
+
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Stocktake] SET [StocktakeStatusID] = @StatusID WHERE [ID] = @ID", New Hashtable From {{"@ID", lStocktakeID}, {"@StatusID", dicStatus(eStocktakeStatus.Updated)}}))
+        Assert.True(clsStocktake.ResetIncorrectStocktakeFlags(typConnection, lIDs(0)))
+
+        Assert.False(clsWarehouse.InStockTake(lIDs(0), typConnection))
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lIDs(3)).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReceiptNeedsAPalletNumberForEachPalletItsQuantityFills()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim lPrefixID As Long = TestDatabase.AddParam(typConnection, "PACKAGE_NUM_PREFIX", "PAL", 0)
+        Dim lEachID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [UOMID] FROM [ProdAltUOM] WHERE [ID] = " & lIDs(4)).Tables(0).Rows(0)(0))
+        Dim lPalletUnitID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PLT", TestDatabase.AddParam(typConnection, "UOM_TYPE", "PALLET", eUOMType.Pallet))
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 10)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@UOMID", lPalletUnitID}}))
+            Assert.True(.ExecSQL("UPDATE [Product] SET [PackagePrefixID] = @PrefixID WHERE [ID] = @ProductID", New Hashtable From {{"@ProductID", lIDs(3)}, {"@PrefixID", lPrefixID}}))
+        End With
+        For Each sNumber As String In {"PAL0001", "PAL0002", "XYZ0001"}
+            Assert.True(clsPackageNumber.InsertWMS_PackageNumber(New cls_WMS_PackageNumber With {.PackageNumber = sNumber, .BarCode = "0009" & sNumber, .PrefixID = If(sNumber.StartsWith("PAL"), lPrefixID, 0),
+                .StatusID = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection))}, typConnection))
+        Next
+
+        Assert.Equal(2, clsPackageNumber.GetPackageNumbers(lIDs(3), 0, 0, 3, typConnection).Count)
+        Assert.True(clsPackageNumber.CheckEnoughPalletNumbers(0, lIDs(3), 20, lEachID, typConnection))
+        Assert.False(clsPackageNumber.CheckEnoughPalletNumbers(0, lIDs(3), 25, lEachID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
