@@ -807,7 +807,7 @@ Public Class clsWMSConsolCharge
             ' Only stock orders still at this status are set back. Any other status is left
             ' unchanged while the link row is still deleted.
             GetSQL_RollbackStockOrders = GetSQL_RollbackStockOrders & " AND StockOrder.FinancialStatusID = " & _
-                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", 7, ReturnTypes.NumField1, False)
+                                        clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", eStockOrderFinStatus.Processed, ReturnTypes.NumField1, False)
         Catch exError As Exception
             GetSQL_RollbackStockOrders = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod.Name & "'"
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, exError, MsgBoxStyle.Critical)

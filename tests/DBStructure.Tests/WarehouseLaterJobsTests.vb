@@ -236,4 +236,83 @@ Public Class WarehouseLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ACancelledConsolidatedChargeSetsItsReceiptsBackToPricedAndIsRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPricedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", eStockOrderFinStatus.Priced)
+        TestDatabase.AddAutoNumber(typConnection, "WMS_CONSOL_CHARGE", "WMS_ConsolCharge", "ChargeNo", "CH")
+        Dim lOrderID As Long
+        With typConnection.dbcConnector
+            Dim colOrder As New Hashtable From {{"@StatusID", clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)}, {"@FinStatusID", lPricedID}, {"@ReceiptDate", New Date(2024, 5, 10)}}
+            Assert.True(.ExecSQL("INSERT INTO [StockOrder] ([OrderNo], [BackOrderNo], [PrincipalID], [WarehouseID], [StatusID], [FinancialStatusID], [ReceiptDate]) VALUES ('SO9', '00', 3, 2, @StatusID, @FinStatusID, @ReceiptDate)", colOrder))
+            lOrderID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('BOX', 'Box')"))
+            Assert.True(.ExecSQL("INSERT INTO [StockOrderLine] ([StockOrderID], [ProductID], [ServiceID], [ServiceUOMID], [ServiceQuantity]) VALUES (@OrderID, @ProductID, 8, 9, 5)", New Hashtable From {{"@OrderID", lOrderID}, {"@ProductID", .Identity}}))
+        End With
+        Dim typCharge As New cls_WMS_ConsolCharge With {.PrincipalID = 3, .WarehouseID = 2, .FromDate = New Date(2024, 5, 1), .ToDate = New Date(2024, 5, 31)}
+        Assert.True(clsWMSConsolCharge.InsertWMS_ConsolCharge(typCharge, typConnection))
+        Assert.Equal("CH0001", clsWMSConsolCharge.GetWMS_ConsolCharge(typCharge.ID, typConnection).ChargeNo)
+
+        Assert.True(clsWMSConsolCharge.CancelWMS_ConsolCharge(typCharge.ID, typConnection))
+
+        Assert.Equal(0L, clsWMSConsolCharge.GetWMS_ConsolCharge(typCharge.ID, typConnection).ID)
+        Assert.Equal(lPricedID, CLng(typConnection.dbcConnector.GetDataSet("SELECT [FinancialStatusID] FROM [StockOrder] WHERE [ID] = " & lOrderID).Tables(0).Rows(0)(0)))
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ConsolChargeDoc] UNION ALL SELECT [ID] FROM [WMS_ConsolChargeSummary]").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsDefaultBinMovedInASingleBinWarehouseTakesItsStockAlong()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_Warehouse] SET [SingleBinProduct] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(0)}}))
+        Dim typProdWH As cls_WMS_ProdWH = clsProductWarehouse.GetWMS_ProdWH(lIDs(0), 0, lIDs(3), typConnection)
+        typProdWH.BinLocationID = lIDs(2)
+        typProdWH.MinStockLevel = 4
+
+        Assert.True(clsProductWarehouse.UpdateWMS_ProdWH(typProdWH, typConnection))
+
+        Dim typRead As cls_WMS_ProdWH = clsProductWarehouse.GetWMS_ProdWH(lIDs(0), 0, lIDs(3), typConnection)
+        Assert.Equal(lIDs(2), typRead.BinLocationID)
+        Assert.Equal(4.0, typRead.MinStockLevel)
+        Assert.Equal(0D, BinStock(typConnection, lIDs(1)))
+        Assert.Equal(10D, BinStock(typConnection, lIDs(2)))
+        Assert.Equal(10D, clsProductWarehouse.getWHAvailableQty(lIDs(0), lIDs(3), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProductWarehousesSavedForAListAddOnlyTheWarehousesNotYetHeld()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH5', 'Fifth warehouse')"))
+        Dim lOtherID As Long = typConnection.dbcConnector.Identity
+
+        Assert.True(clsProductWarehouse.SaveProductWarehouses({New cls_WMS_ProdWH With {.WarehouseID = lIDs(0), .ProductID = lIDs(3), .MinStockLevel = 9},
+                                                               New cls_WMS_ProdWH With {.WarehouseID = lOtherID, .ProductID = lIDs(3), .MinStockLevel = 2}}, typConnection))
+
+        Assert.Equal(0.0, clsProductWarehouse.GetWMS_ProdWH(lIDs(0), 0, lIDs(3), typConnection).MinStockLevel)
+        Assert.Equal(2.0, clsProductWarehouse.GetWMS_ProdWH(lOtherID, 0, lIDs(3), typConnection).MinStockLevel)
+        Assert.Equal({lIDs(0), lOtherID}, clsProductWarehouse.GetDistinctWarehouseList(typConnection).OrderBy(Function(l) l).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ExpectedSalesTakeEachCustomersForecastOrActualWhicheverIsLarger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lForecastID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_OPERATIONAL_STATUS", "FORECAST", 9)
+        With typConnection.dbcConnector
+            For Each vOrder As Object() In {New Object() {1, lForecastID, 100}, New Object() {1, 0, 60}, New Object() {2, lForecastID, 20}, New Object() {2, 0, 30}, New Object() {2, 0, 40}}
+                Assert.True(.ExecSQL("INSERT INTO [SalesOrder] ([CustomerID], [OperationalStatusID], [DeliveryDate]) VALUES (@CustomerID, @StatusID, @Date)", New Hashtable From {{"@CustomerID", vOrder(0)}, {"@StatusID", vOrder(1)}, {"@Date", New Date(2024, 6, 10)}}))
+                Assert.True(.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID], [SOHQtyOrdered]) VALUES (@OrderID, 7, 2, @Qty)", New Hashtable From {{"@OrderID", .Identity}, {"@Qty", vOrder(2)}}))
+            Next
+        End With
+
+        Assert.Equal(100D, clsStockForecast.GetSales_Qty(7, 2, 1, True, New Date(2024, 6, 1), New Date(2024, 6, 30), typConnection))
+        Assert.Equal(70D, clsStockForecast.GetSales_Qty(7, 2, 2, False, New Date(2024, 6, 1), New Date(2024, 6, 30), typConnection))
+        Assert.Equal(170D, CDec(clsStockForecast.GetTotalActualOrForecast_Qty(7, 2, New Date(2024, 6, 1), New Date(2024, 6, 30), typConnection)))
+        Assert.Equal(0D, CDec(clsStockForecast.GetTotalActualOrForecast_Qty(7, 2, New Date(2024, 7, 1), New Date(2024, 7, 31), typConnection)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
