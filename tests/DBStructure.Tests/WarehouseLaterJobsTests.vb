@@ -315,4 +315,79 @@ Public Class WarehouseLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AValuationRegeneratedForALaterDateReplacesItsLinesWithThatDatesStockAndCost()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [PriceLevel] ([Code], [Description], [DiscountLevel]) VALUES ('LIST', 'List', 0)"))
+            Dim colStock As New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@ProductID", lIDs(3)}, {"@March", New Date(2024, 3, 1)}, {"@May", New Date(2024, 5, 2)}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_StockTransaction] ([WarehouseID], [ProductID], [BinLocationID], [Qty], [DocumentDate]) VALUES (@WarehouseID, @ProductID, 3, 4, @May)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @March, 1.5)", colStock))
+            Assert.True(.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @May, 1.75)", colStock))
+        End With
+        Dim typValuation As New cls_WMS_StockValuation With {.ValuationDate = New Date(2024, 4, 30), .WarehouseID = lIDs(0)}
+        Dim lValuationID As Long = clsStockValuation.GenerateStockValuation(typValuation.ValuationDate, typValuation, False, typConnection)
+        typValuation = clsStockValuation.GetWMS_StockValuation(lValuationID, typConnection)
+        typValuation.ValuationDate = New Date(2024, 5, 31)
+
+        Assert.True(clsStockValuation.RegenerateStockValuation(typValuation, False, typConnection))
+
+        Assert.Equal(New Date(2024, 5, 31), clsStockValuation.GetWMS_StockValuation(lValuationID, typConnection).ValuationDate.Date)
+        Dim rowDetail As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [SOHQty], [UnitCost] FROM [WMS_StockValuationDetail] WHERE [StockValuationID] = " & lValuationID).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(10D, CDec(rowDetail("SOHQty")))
+        Assert.Equal(1.75D, CDec(rowDetail("UnitCost")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ThePalletNumberOfAPackTypeHandedOutIsReservedSoTheNextCallGetsTheNextNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lAvailableID As Long = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection))
+        For Each sNumber As String In {"CHP002", "CHP001", "PAL001"}
+            Assert.True(clsPackageNumber.InsertWMS_PackageNumber(New cls_WMS_PackageNumber With {.PackageNumber = sNumber, .BarCode = "0009" & sNumber, .StatusID = lAvailableID, .PackageTypeID = If(sNumber.StartsWith("CHP"), 4, 5)}, typConnection))
+        Next
+
+        Dim typFirst As cls_WMS_PackageNumber = clsPackageNumber.GetNextAvailablePackageNumberByPackType(4, typConnection, True)
+
+        Assert.Equal("CHP001", typFirst.PackageNumber)
+        Assert.Equal(ePackageNumberStatus.Reserved, clsPackageNumberStatusVar.GetEnumValue(typFirst.StatusID, typConnection))
+        Assert.Equal("CHP002", clsPackageNumber.GetNextAvailablePackageNumberByPackType(4, typConnection).PackageNumber)
+        Assert.Equal(1, clsPackageNumber.GetAvailablePackageNumbers(4, typConnection))
+        Assert.True(clsPackageNumber.UpdatePackageIDField(typFirst.ID, 77, typConnection))
+        Assert.Equal(77L, clsPackageNumber.GetWMS_PackageNumber(typFirst.ID, typConnection).PackageID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AContainerEditedReplacesItsLinesAndIsInUseWhileAnOpenBatchCardHoldsIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProducts(2) As Long
+        For nProduct As Integer = 0 To 2
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", {"DRUM", "LID", "SEAL"}(nProduct)}}))
+            lProducts(nProduct) = typConnection.dbcConnector.Identity
+        Next
+        Dim typContainer As New cls_FML_Container With {.Code = "DRUM200", .Description = "200 litre drum", .ProductID = lProducts(0), .Active = 1}
+        typContainer.ContainerLines = {New cls_FML_ContainerLine With {.ProductID = lProducts(1), .Quantity = 1}}
+        Assert.True(clsContainer.InsertFML_Container(typContainer, typConnection))
+        typContainer = clsContainer.GetFML_Container(typContainer.ID, typConnection, True)
+        typContainer.Description = "Sealed drum"
+        typContainer.ContainerLines = {New cls_FML_ContainerLine With {.ProductID = lProducts(2), .Quantity = 2}}
+
+        Assert.True(clsContainer.UpdateFML_Container(typContainer, typConnection))
+
+        Dim typRead As cls_FML_Container = clsContainer.GetFML_Container(typContainer.ID, typConnection, True)
+        Assert.Equal("Sealed drum", typRead.Description)
+        Assert.Equal("SEAL", typRead.ContainerLines.Single()._ProductCode)
+        Assert.True(clsContainer.IsExist_FML_ContainerProduct(lProducts(0), 0, typConnection))
+        Assert.False(clsContainer.IsExist_FML_ContainerProduct(lProducts(0), typContainer.ID, typConnection))
+        Assert.False(clsContainer.ContainerUsedInBatch(typContainer.ID, typConnection))
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [FML_BatchCard] ([StatusID]) VALUES (@StatusID)", New Hashtable From {{"@StatusID", clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)}}))
+            Assert.True(.ExecSQL("INSERT INTO [FML_BatchCardContainer] ([BatchCardID], [ContainerID], [Qty]) VALUES (@BatchCardID, @ContainerID, 1)", New Hashtable From {{"@BatchCardID", .Identity}, {"@ContainerID", typContainer.ID}}))
+        End With
+        Assert.True(clsContainer.ContainerUsedInBatch(typContainer.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
