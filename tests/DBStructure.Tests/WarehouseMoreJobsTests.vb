@@ -3,7 +3,7 @@
 Public Class WarehouseMoreJobsTests
 
     ''' <summary>An entered stock order of 6, its statuses set as the order screen sets them, of the seeded product (WarehouseTests.SeedTenInBinA). Returns its ID.</summary>
-    Private Shared Function OrderSix(typConnection As clsConnectionVars, lIDs() As Long) As Long
+    Friend Shared Function OrderSix(typConnection As clsConnectionVars, lIDs() As Long) As Long
         TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today,
             .StatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Entered),
