@@ -5871,7 +5871,28 @@ CREATE TABLE [TMS_ConsignmentPallet] (
     [QtyIn] FLOAT NOT NULL DEFAULT 0,
     [QtyOut] FLOAT NOT NULL DEFAULT 0,
     [PalletTransferNo] NVARCHAR(255) NULL,
-    [QtyExchange] FLOAT NOT NULL DEFAULT 0
+    [QtyExchange] FLOAT NOT NULL DEFAULT 0,
+    [IsManuallyCompleted] INT NOT NULL DEFAULT 0,
+    [PODID] INT NOT NULL DEFAULT 0,
+    [IsOnPOD] INT NOT NULL DEFAULT 0
+)
+GO
+-- The devices' pallet counts waiting to be filed (clsTMS_ConsignmentPallet.ProcessPDAConsignmentPalletQueue copies a row
+-- in with INSERT ... SELECT and no column list, so TMS_ConsignmentPallet's columns after ID follow the nine it selects).
+CREATE TABLE [PDA_ConsignmentPalletQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PDAUID] NVARCHAR(255) NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [PalletCompanyID] INT NOT NULL DEFAULT 0,
+    [QtyIn] FLOAT NOT NULL DEFAULT 0,
+    [QtyOut] FLOAT NOT NULL DEFAULT 0,
+    [PalletTransferNo] NVARCHAR(255) NULL,
+    [QtyExchange] FLOAT NOT NULL DEFAULT 0,
+    [IsManuallyCompleted] INT NOT NULL DEFAULT 0,
+    [PODID] INT NOT NULL DEFAULT 0,
+    [IsOnPOD] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
 )
 GO
 -- A consignment's photos, filed from the devices' queue (clsConsignmentPhotos.ProcessPDAConsignmentPhotoQueue copies a
