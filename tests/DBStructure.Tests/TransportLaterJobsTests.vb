@@ -1,4 +1,4 @@
-''' <summary>Transport jobs of round five: the devices' pallet counts and the other calls no earlier test runs.</summary>
+''' <summary>Transport jobs of round five: devices' pallet counts, revalidated diaries and trip plans, odometer corrections, manifest lines and fleet totals, GPS matching, scan files, driver payments, fleet links and the report designer's query.</summary>
 Public Class TransportLaterJobsTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
@@ -11,7 +11,9 @@ Public Class TransportLaterJobsTests
     End Function
 
     Private Shared Function Rows(typConnection As clsConnectionVars, sSQL As String) As String
-        Return String.Join(";", typConnection.dbcConnector.GetDataTable(sSQL).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
+        Dim dtbRows As DataTable = typConnection.dbcConnector.GetDataTable(sSQL)
+        Assert.True(dtbRows IsNot Nothing, sSQL & " " & typConnection.dbcConnector.GetErrorException()?.Message)
+        Return String.Join(";", dtbRows.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
     End Function
 
     <Fact>
@@ -135,6 +137,196 @@ Public Class TransportLaterJobsTests
 
         Assert.Equal("1000|1;1400|1;1500|1", Rows(typConnection, "SELECT [ActualOdomKms], [Confirmed] FROM [TMS_OdometerReading] ORDER BY [ReadDate]"))
         Assert.Equal(1500L, clsFleet.GetFleet(typFleet.ID, typConnection).OdometerActual)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A line on manifest 5 for an item with the barcode, in the tracking status given; returns its ID.</summary>
+    Private Shared Function AddManifestLine(typConnection As clsConnectionVars, sBarcode As String, lStatusID As Long) As Long
+        Dim lItemID As Long = Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ItemNo], [Items], [Barcode]) VALUES (1, 1, @p0)", sBarcode)
+        Return Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID], [LineStatusID]) VALUES (5, 1, @p0, @p1)", lItemID, lStatusID)
+    End Function
+
+    <Fact>
+    Public Sub ManifestLinesAreMarkedNotifiedOnlyFromScheduledAndTakeTheirGPSStatusAndChargeMethod()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' TRACKING_STATUS keeps its number in NumField1: 1 and 15 may be notified, 4 is notified, 2 has gone on.
+        Dim lstStatusIDs As List(Of Long) = {1, 15, 4, 2}.Select(Function(i) TestDatabase.AddParam(typConnection, "TRACKING_STATUS", "S" & i, i)).ToList()
+        Dim lstLineIDs As List(Of Long) = {0, 1, 3}.Select(Function(i) AddManifestLine(typConnection, "CN1-" & i, lstStatusIDs(i))).ToList()
+
+        Assert.True(clsManifestLine.SetLineToNotified(lstLineIDs, typConnection))
+        Assert.True(clsManifestLine.UpdateGPSStatus(lstLineIDs(0), 7, #3/2/2026 10:30:00 AM#, typConnection))
+        Assert.True(clsManifestLine.UpdateGPSStatus(lstLineIDs(1), 8, Nothing, typConnection))
+        Assert.True(clsManifestLine.UpdateLocalManifestCalculationMethod(lstLineIDs.Take(2).ToList(), 3, typConnection))
+
+        Assert.Equal(String.Join(";", {lstStatusIDs(2) & "|7|2026-03-02 10:30|3", lstStatusIDs(2) & "|8||3", lstStatusIDs(3) & "|0||0"}),
+                     Rows(typConnection, "SELECT [LineStatusID], [GPSStatusID], strftime('%Y-%m-%d %H:%M', [ActualArrivalTime]), [LocalManifestCalculationMethodID] FROM [TMS_ManifestLine] ORDER BY [ID]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestHasAnUnscannedLineOfAStatusUntilEachItemOfItIsScannedOnIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddManifestLine(typConnection, "CN1-1", 40)
+        AddManifestLine(typConnection, "CN1-2", 40)
+        AddManifestLine(typConnection, "CN1-3", 41)
+        Dim sScan As String = "INSERT INTO [BarcodeScanLog] ([Barcode], [ManifestID]) VALUES (@p0, @p1)"
+        Add(typConnection, sScan, "CN1-1", 5)
+        Add(typConnection, sScan, "CN1-2", 6)
+
+        Assert.True(clsManifestLine.NotDeliveredNotScanned(5, 40, typConnection))
+        Add(typConnection, sScan, "CN1-2", 5)
+        Assert.False(clsManifestLine.NotDeliveredNotScanned(5, 40, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestFleetTotalsTakeALineOnAndOffByItsItemOrItsConsignmentsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFleetRowID As Long = Add(typConnection, "INSERT INTO [TMS_ManifestFleet] ([ManifestID], [FleetID], [Weight], [Cubic], [Items], [Pallets], [PalletSpaces], [Consignments]) VALUES (5, 3, 100, 1, 2, 1, 1, 1)")
+        Dim lItemID As Long = Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ItemNo], [Items], [Weight], [Cubic], [Pallets], [PalletSpaces]) VALUES (1, 3, 40, 0.5, 1, 1)")
+        Dim lItemLineID As Long = Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID]) VALUES (5, 1, @p0)", lItemID)
+        ' A consignment manifested whole counts its two lines.
+        Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Items], [Weight], [Cubic], [Pallets], [PalletSpaces]) VALUES (2, 1, 10, 0.25, 0, 0), (2, 4, 20, 0.25, 2, 2)")
+        Dim lWholeLineID As Long = Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID]) VALUES (5, 2, 0)")
+        Dim sTotals As String = "SELECT [Weight], [Cubic], [Items], [Pallets], [PalletSpaces], [Consignments] FROM [TMS_ManifestFleet]"
+
+        Assert.True(clsTMS_ManifestFleet.AddTrackingToManifestFleet(lFleetRowID, lItemLineID, typConnection))
+        Assert.True(clsTMS_ManifestFleet.AddTrackingToManifestFleet(lFleetRowID, lWholeLineID, typConnection))
+        Assert.Equal("170|2|10|4|4|3", Rows(typConnection, sTotals))
+        Assert.True(clsTMS_ManifestFleet.RemoveTrackingFromManifestFleet(lFleetRowID, lItemLineID, typConnection))
+        Assert.Equal("130|1.5|7|3|3|2", Rows(typConnection, sTotals))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TodaysManifestLinesAreSentToTheTrackingSystemAndRecordsOfLinesGoneAreDropped()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFleetID As Long = Add(typConnection, "INSERT INTO [Fleet] ([FleetNo], [RegistrationNo], [GPSUnit], [GPSSystemID]) VALUES ('T01', 'ABC123', 'U77', 2)")
+        Dim lManifestID As Long = Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered]) VALUES ('M001', @p0)", Today)
+        Add(typConnection, "INSERT INTO [TMS_ManifestFleet] ([ManifestID], [FleetID]) VALUES (@p0, @p1)", lManifestID, lFleetID)
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN001')")
+        Dim lLineID As Long = Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [OrderPosition], [LastMovementDate]) VALUES (@p0, @p1, 1, @p2)", lManifestID, lConsignmentID, Now.AddMinutes(-5))
+        ' A record whose manifest line has since been deleted.
+        Add(typConnection, "INSERT INTO [TMS_GPSConsignment] ([GPSConsignmentID], [GPSUnitID], [ICSUnitID], [ICSTrackingID], [ICSJobFound], [ICSGPSRequest]) VALUES ('CN000', 'U70', 'U70', 999, 1, 'add')")
+
+        Assert.True(clsGPSConsignment.Match_TMS_GPSConsignment("", typConnection))
+
+        Assert.Equal("CN000|999|0|1|delete;CN001|" & lLineID & "|1|1|", Rows(typConnection, "SELECT [GPSConsignmentID], [ICSTrackingID], [ICSJobFound], [Active], CASE WHEN [ICSGPSRequest] = 'delete' THEN 'delete' ELSE '' END FROM [TMS_GPSConsignment] ORDER BY [ID]"))
+        Assert.Equal(lManifestID & "|" & lFleetID & "|2|U77|U77", Rows(typConnection, "SELECT [ICSManifestID], [ICSFleetID], [ICSGPSSystemID], [ICSUnitID], [GPSUnitID] FROM [TMS_GPSConsignment] WHERE [GPSConsignmentID] = 'CN001'"))
+        clsGPSConsignment.DeleteOldGPSConsignment(typConnection)
+        Assert.Equal("CN001", Rows(typConnection, "SELECT [GPSConsignmentID] FROM [TMS_GPSConsignment]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ScanFileIsRenamedAndItsLinesAreTickedOffAndAddedTo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        typConnection.chlHandler.ServerInterface = New FileServerStandIn
+        Dim typFile As New cls_TMS_CNBarcodeScanFile With {.Filename = "scan.txt", .DateCreated = #3/2/2026#}
+        typFile.ScanFile = New SystemPublicInterface.cls_FileStructure With {.Filename = "scan.txt", .FileContent = System.Text.Encoding.ASCII.GetBytes("CN000001-1")}
+        typFile.CNBarcodeScanFileLines = New List(Of cls_TMS_CNBarcodeScanFileLines) From {New cls_TMS_CNBarcodeScanFileLines With {.CNItemDetailID = 4, .Barcode = "CN000001-1"}}
+        Assert.True(clsCNBarcodeScanFile.InsertCNBarcodeScanFile(typFile, typConnection))
+        Dim typRead As cls_TMS_CNBarcodeScanFile = clsCNBarcodeScanFile.GetCNBarcodeScanFile(typFile.ID, typConnection)
+        Dim typLine As cls_TMS_CNBarcodeScanFileLines = clsCNBarcodeScanFileLines.GetTMS_CNBarcodeScanFileLines(" WHERE [CNBarcodeScanFileID] = " & typFile.ID, typConnection)
+
+        typRead.Filename = "scan-depot2.txt"
+        Assert.True(clsCNBarcodeScanFile.UpdateCNBarcodeScanFile(typRead, typConnection))
+        typLine.Scanned = DBConnector.YesNoType.Yes
+        Assert.True(clsCNBarcodeScanFileLines.UpdateTMS_CNBarcodeScanFileLines(typLine, typConnection))
+        Assert.True(clsCNBarcodeScanFileLines.InsertTMS_CNBarcodeScanFileLines(New cls_TMS_CNBarcodeScanFileLines With {.CNBarcodeScanFileID = typFile.ID, .CNItemDetailID = 5, .Barcode = "CN000001-2"}, typConnection))
+
+        Assert.Equal("scan-depot2.txt", clsCNBarcodeScanFile.GetCNBarcodeScanFile(typFile.ID, typConnection).Filename)
+        Assert.Equal("4|CN000001-1|1;5|CN000001-2|0", Rows(typConnection, "SELECT [CNItemDetailID], [Barcode], [Scanned] FROM [TMS_CNBarcodeScanFileLines] WHERE [CNBarcodeScanFileID] = " & typFile.ID & " ORDER BY [ID]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DriverPaymentHeaderAndLineAreSavedAndEditedOnTheirOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "DRIVER_PAYMT", "TMS_DriverPaymtHeader", "PaymentNo", "DP")
+        Assert.True(clsDriverPaymtHeader.InsertDriverPaymtHeader(New cls_TMS_DriverPaymtHeader With {.PaymentDate = #3/6/2026#, .DriverID = 7, .HourlyRate = 30, .TotalAmount = 150, .Notes = "Week 10"}, typConnection))
+        Dim typHeader As cls_TMS_DriverPaymtHeader = clsDriverPaymtHeader.GetDriverPaymtHeader(" WHERE [DriverID] = 7", typConnection)
+        Assert.True(clsDriverPaymtDetail.InsertDriverPaymtDetail(New cls_TMS_DriverPaymtDetail With {.DriverPaymtHeaderID = typHeader.ID, .WorkingDate = #3/2/2026#, .WorkingHours = 5, .HourlyRate = 30, .LineNotes = "Monday"}, typConnection))
+        Dim typLine As cls_TMS_DriverPaymtDetail = clsDriverPaymtDetail.GetDriverPaymtDetail(" WHERE [DriverPaymtHeaderID] = " & typHeader.ID, typConnection)
+
+        typHeader.Notes = "Week 10, late shift"
+        typHeader.TotalAmount = 180
+        Assert.True(clsDriverPaymtHeader.UpdateDriverPaymtHeader(typHeader, typConnection))
+        typLine.WorkingHours = 6
+        Assert.True(clsDriverPaymtDetail.UpdateDriverPaymtDetail(typLine, typConnection))
+
+        Dim typRead As cls_TMS_DriverPaymtHeader = clsDriverPaymtHeader.GetDriverPaymtHeader(typHeader.ID, typConnection)
+        Assert.Equal("DP0001|Week 10, late shift|180", typRead.PaymentNo & "|" & typRead.Notes & "|" & typRead.TotalAmount)
+        Assert.Equal(6.0, clsDriverPaymtDetail.GetDriverPaymtDetail(typLine.ID, typConnection).WorkingHours)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FleetLinkCodeIsTakenOnceAndTheLinkIsInUseOnceAManifestRunsIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLink As New cls_FleetLink With {.Code = "BD1", .Description = "B-double one"}
+        Assert.True(clsFleetLink.InsertFleetLink(typLink, typConnection))
+
+        Assert.True(clsFleetLink.IsExist_FleetLink("BD1", 0, typConnection))
+        Assert.False(clsFleetLink.IsExist_FleetLink("BD1", typLink.ID, typConnection))
+        Assert.False(clsFleetLink.CheckManifests(typLink.ID, typConnection))
+        Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [FleetID]) VALUES ('M001', @p0)", typLink.ID)
+        Assert.True(clsFleetLink.CheckManifests(typLink.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DesignersQueryIsBuiltFromItsViewsAndFieldsAndRunsWithItsFilterAndSorting()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lBrisbaneID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('BNE', 'Brisbane')")
+        Dim lSydneyID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
+        For Each oDriver In {({"Ann", lBrisbaneID}), ({"Bob", lSydneyID}), ({"Cid", lBrisbaneID})}
+            Add(typConnection, "INSERT INTO [TMS_Driver] ([EmployeeNo], [Name], [DepotID]) VALUES (@p0, @p0, @p1)", oDriver(0), oDriver(1))
+        Next
+        ' The designer's tree: each view a top node, its columns below it.
+        Dim dicNodes As New Dictionary(Of String, Windows.Forms.TreeNode)
+        For Each sView As String In {"TMS_Driver", "TMS_Depot"}
+            Dim nodView As New Windows.Forms.TreeNode(sView)
+            For Each sColumn As String In {"Name", "EmployeeNo", "Code"}
+                dicNodes(sView & "." & sColumn) = nodView.Nodes.Add(sColumn)
+                dicNodes(sView & "." & sColumn).Tag = New cls_DWZ_Builder.nodeExtraInfo With {.SQLDataType = cls_DWZ_Builder_Field.enumSQLDataType.nVarChar}
+            Next
+        Next
+        Dim typBuilder As New cls_DWZ_Builder(typConnection)
+        Dim typDrivers As cls_DWZ_Builder_View = typBuilder.AddView("TMS_Driver")
+        typDrivers.JoinType = cls_DWZ_Builder_View.eJoinType.None
+        Dim typDepots As cls_DWZ_Builder_View = typBuilder.AddView("TMS_Depot")
+        With typDepots
+            .JoinType = cls_DWZ_Builder_View.eJoinType.LeftJoin
+            .JoinToDBObject = typDrivers
+            .JoinToViewID = 1
+            .JoinFromField = "ID"
+            .JoinToField = "DepotID"
+        End With
+
+        For Each sField As String In {"TMS_Driver.Name", "TMS_Driver.EmployeeNo", "TMS_Depot.Name", "TMS_Depot.Code"}
+            Assert.True(typBuilder.AddField(dicNodes(sField)))
+        Next
+        Assert.False(typBuilder.AddField(dicNodes("TMS_Driver.Name")))
+        Assert.True(typBuilder.RemoveField(dicNodes("TMS_Driver.EmployeeNo")))
+        ' The depot's name takes an alias of its own; depots sort by name descending, then drivers by name.
+        Dim typDepotName As cls_DWZ_Builder_Field = typBuilder.GetFieldUsingAlias("Name1")
+        typDepotName.SortBy = DBConnector.YesNoType.Yes
+        typDepotName.SortOrder = 1
+        typDepotName.SortAscending = DBConnector.YesNoType.No
+        With typBuilder.GetFieldUsingAlias("Name")
+            .SortBy = DBConnector.YesNoType.Yes
+            .SortOrder = 2
+            .SortAscending = DBConnector.YesNoType.Yes
+        End With
+        typBuilder.sqlFilterString = "[Code] <> 'MEL'"
+
+        Assert.Equal("Name", typBuilder.GetDefaultSearchField().FieldAlias)
+        Assert.Equal("Bob|Sydney|SYD;Ann|Brisbane|BNE;Cid|Brisbane|BNE", Rows(typConnection, typBuilder.SQLString(True, True)))
+        ' Without the drivers the depots' view leads the query alone.
+        Assert.True(typBuilder.RemoveView(typDrivers))
+        Assert.Equal({"Name1", "Code"}, typBuilder.Fields.Select(Function(f) f.FieldAlias).ToArray())
+        Assert.Equal("Sydney|SYD;Brisbane|BNE", Rows(typConnection, typBuilder.SQLString(True, True)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
