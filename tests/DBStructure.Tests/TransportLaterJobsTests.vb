@@ -330,4 +330,80 @@ Public Class TransportLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PreDeliveryBookingAndConfirmationQueueAnSmsToTheReceiversMobile()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim lMobileTypeID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "MOBILE", 2)
+        Dim lstTypeIDs As New List(Of Long)
+        For Each eType As EnumEmailAndExportType In {EnumEmailAndExportType.ConsignPreDelivery, EnumEmailAndExportType.PreDeliveryConfirmation}
+            lstTypeIDs.Add(TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType))
+            Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = eType.ToString, .TemplateForID = lstTypeIDs.Last, .ReceiverTelephoneTypeID = lMobileTypeID, .Message = "Delivery on <<DATE>>"}, typConnection))
+        Next
+        Dim lReceiverID As Long = Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES ('BOLT', 'Bolt Traders')")
+        Add(typConnection, "INSERT INTO [Telephone] ([TelephoneTypeID], [ReferenceID], [ReferenceType], [TelephoneNo], [IsDefault]) VALUES (@p0, @p1, @p2, '0400 111 222', 1)", lMobileTypeID, lReceiverID, CInt(ReferenceType.SENDERRECEIVER))
+
+        Assert.True(clsCNPreDelivery.SMSConfirmationRequest(typConnection, New cls_TMS_CNPreDelivery With {.ID = 11, .SenderReceiverID = lReceiverID}, True))
+        Assert.True(clsPreDeliveryConfirmation.SMSConfirmationRequest(typConnection, New cls_TMS_PreDeliveryConfirmation With {.ID = 12, .SenderReceiverID = lReceiverID}, True))
+
+        Assert.Equal(lstTypeIDs(0) & "|11;" & lstTypeIDs(1) & "|12", Rows(typConnection, "SELECT [DocumentTypeID], [DocumentID] FROM [SMSLog] ORDER BY [ID]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestAlreadyOnAnotherTripPlanIsFoundWithThatTripsLocalStart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDriverID As Long
+        Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
+        Dim lstPlanIDs As New List(Of Long)
+        For Each lToManifestID As Long In {5, 6}
+            Dim typPlan As New cls_TMS_TripPlan With {.DriverID = lDriverID, .TimeZoneID = lTimeZoneID, ._DriverTimeZoneID = lTimeZoneID, .ToManifestID = lToManifestID, .EstStartDateTime = #3/2/2026 6:00:00 AM#, .EstFinishDateTime = #3/2/2026 8:00:00 AM#}
+            typPlan.EstStartDateTime = typPlan.EstStartDateTime.AddDays(lstPlanIDs.Count)
+            typPlan.EstFinishDateTime = typPlan.EstFinishDateTime.AddDays(lstPlanIDs.Count)
+            Assert.True(clsTripPlan.InsertTMS_TripPlan(typPlan, typConnection))
+            lstPlanIDs.Add(typPlan.ID)
+        Next
+
+        Dim typOther As cls_TMS_TripPlan = clsTripPlan.GetManifestTripDetails(5, lstPlanIDs(1), typConnection)
+
+        Assert.Equal(lstPlanIDs(0), typOther.ID)
+        Assert.Equal("TP0001", typOther.TripPlanNo)
+        Assert.Equal(#3/2/2026 6:00:00 AM#, typOther.EstStartDateTime)
+        Assert.Equal(0L, clsTripPlan.GetManifestTripDetails(5, lstPlanIDs(0), typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RecordsOfRulesAnswersFieldsItemsAndBatchesAreCorrectedOnTheirOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
+        Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = 1, .TimePeriod = 24, .MaxWork = 12}, typConnection))
+        Dim typRule As cls_TMS_FatigueRule = clsFatigueRule.GetTMS_FatigueRule(" WHERE [RuleNo] = 'R0001'", typConnection)
+        typRule.MaxWork = 11
+        Assert.True(clsFatigueRule.UpdateTMS_FatigueRule(typRule, typConnection))
+        Assert.True(clsTMSQAAnswer.InsertTMS_QAAnswer(New cls_TMS_QAAnswer With {.ManifestID = 5, .DriverID = 7, .AnswerTime = #3/2/2026 6:00:00 AM#}, typConnection))
+        Dim typAnswer As cls_TMS_QAAnswer = clsTMSQAAnswer.GetTMS_QAAnswer(" WHERE [ManifestID] = 5", typConnection)
+        typAnswer.FleetID = 3
+        Assert.True(clsTMSQAAnswer.UpdateTMS_QAAnswer(typAnswer, typConnection))
+        Assert.True(clsWebConsignmentField.InsertWebConsignmentField(New cls_WebConsignmentField With {.WebUserID = 4, .ConsignmentFieldID = 20}, typConnection))
+        Dim typField As cls_WebConsignmentField = Assert.Single(clsWebConsignmentField.GetWebConsignmentFields(4, typConnection))
+        typField.ConsignmentFieldID = 21
+        Assert.True(clsWebConsignmentField.UpdateWebConsignmentField(typField, typConnection))
+        Assert.True(clsTMS_CNItemDetail.InsertTMS_CNItemDetail(New cls_TMS_CNItemDetail With {.ConsignmentID = 9, .ItemNo = 1, .BarCode = "CN9-1"}, typConnection))
+        Dim typItem As cls_TMS_CNItemDetail = clsTMS_CNItemDetail.GetTMS_CNItemDetail(" WHERE [ConsignmentID] = 9", typConnection)
+        typItem.Scanned = 1
+        Assert.True(clsTMS_CNItemDetail.UpdateTMS_CNItemDetail(typItem, typConnection))
+        Assert.True(clsTSBatchLog.InsertFML_TSBatchLog(New cls_FML_TSBatchLog With {.WarehouseID = 1, .BatchCardID = 8, .StartDateTime = #3/2/2026 6:00:00 AM#}, typConnection))
+        Dim typBatch As cls_FML_TSBatchLog = clsTSBatchLog.GetFML_TSBatchLog(" WHERE [BatchCardID] = 8", typConnection)
+        typBatch.EndDateTime = #3/2/2026 2:00:00 PM#
+        Assert.True(clsTSBatchLog.UpdateFML_TSBatchLog(typBatch, typConnection))
+
+        Assert.Equal(11.0, CDbl(clsFatigueRule.GetTMS_FatigueRule(typRule.ID, typConnection).MaxWork))
+        Assert.Equal(3L, clsTMSQAAnswer.GetTMS_QAAnswer(typAnswer.ID, typConnection).FleetID)
+        Assert.Equal(21L, clsWebConsignmentField.GetWebConsignmentField(typField.ID, typConnection).ConsignmentFieldID)
+        Assert.Equal(1, clsTMS_CNItemDetail.GetTMS_CNItemDetail(typItem.ID, typConnection).Scanned)
+        Assert.Equal(#3/2/2026 2:00:00 PM#, clsTSBatchLog.GetFML_TSBatchLog(typBatch.ID, typConnection).EndDateTime)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
