@@ -14589,6 +14589,11 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMER
     'SELECT * FROM (SELECT Q.[ID], Q.[ManifestID], Q.[WhenQueued], ISNULL(M.[ManifestNumber], '''') AS [ManifestNumber] FROM [PDA_ManifestQueue] Q LEFT JOIN [TMS_Manifest] M ON M.[ID] = Q.[ManifestID]) AS [PDA_ManifestQueue]',
     'Consignment audit log mail merge')
 GO
+-- A purchase credit's mail merge (the generic builder's, for its supplier): the run appends " WHERE [ID] = <credit>".
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_PURCHASE_CREDIT',
+    'SELECT * FROM (SELECT PC.[ID], PC.[CreditNo], PC.[CreditDate], PC.[Reference], PC.[TotalAmount], ISNULL(C.[Code], '''') AS [SupplierCode], ISNULL(C.[Name], '''') AS [SupplierName] FROM [PurchaseCredit] PC LEFT JOIN [Creditor] C ON C.[ID] = PC.[SupplierID]) AS [PurchaseCredit]',
+    'Purchase credit mail merge')
+GO
 -- ==== Transport's fleet, diaries, report designer, registers and tyres: tables, functions and stored statements ====
 -- A debtor's or sender/receiver's delivery charge accounts (ReferenceTypeEnum 1 debtor, 2 sender/receiver)
 CREATE TABLE [DeliveryChargeAccount] (

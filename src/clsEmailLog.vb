@@ -1974,7 +1974,7 @@ Public Class clsEmailLog
             EmailPurchaseCredit = False
 
             Try
-                EmailPurchaseCredit = CreateEmailLog(EnumEmailLogRunType.PurchaseCredit, lPurchaseCreditID, _typConnection, EnumEmailLogDetailRunType.PurchaseCredit, sPurchaseCreditNo, iCharged)
+                EmailPurchaseCredit = CreateEmailLog(EnumEmailLogRunType.PurchaseCredit, lPurchaseCreditID, _typConnection, EnumEmailLogDetailRunType.PurchaseCredit, sPurchaseCreditNo, iCharged, eEmailAndExportType:=EnumEmailAndExportType.PurchaseCredit)
             Catch ex As Exception
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             End Try
@@ -1984,7 +1984,7 @@ Public Class clsEmailLog
             EmailPurchaseCredit = False
 
             Try
-                EmailPurchaseCredit = CreateEmailLog(EnumEmailLogRunType.PurchaseCredit, typPurchaseCreditID, _typConnection, EnumEmailLogDetailRunType.PurchaseCredit, lNumfield1:=iCharged)
+                EmailPurchaseCredit = CreateEmailLog(EnumEmailLogRunType.PurchaseCredit, typPurchaseCreditID, _typConnection, EnumEmailLogDetailRunType.PurchaseCredit, lNumfield1:=iCharged, eEmailAndExportType:=EnumEmailAndExportType.PurchaseCredit)
             Catch ex As Exception
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             End Try

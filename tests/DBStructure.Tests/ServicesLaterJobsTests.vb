@@ -113,6 +113,44 @@ Public Class ServicesLaterJobsTests
     End Sub
 
     <Fact>
+    Public Sub APurchaseCreditIsMailedToItsSupplierByTheGenericBuilder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PurchaseCredit, EnumEmailLogDetailRunType.PurchaseCredit)
+        Dim lCreditorTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "CREDITOR", ReferenceType.CREDITOR)
+        ' The mailing type's statement names the credit's receiver (NumField4), and its flag sends it through the generic builder.
+        Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('PURCHASE_CREDIT_RECEIVER', 'SELECT [SupplierID] AS [ReceiverID] FROM [PurchaseCredit] WHERE [ID] = %DocumentID%', 'Purchase credit receiver')")
+        Dim lMailTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [NumField4], [FlagField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'PURCHASE_CREDIT', 'Purchase credit', @p0, @p1, @p2, 1, 'MAILMERGE_PURCHASE_CREDIT')",
+                                      CInt(EnumEmailAndExportType.PurchaseCredit), lCreditorTypeID, lStatementID)
+        EmailJobsTests.AddTemplate(typConnection, sFolder, lMailTypeID, "Credit <<CREDITNO>> from <<SUPPLIERCODE>>", "Credit_<<CREDITNO>>")
+        Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "returns@supplies.test")
+        Dim lCreditID As Long = Add(typConnection, "INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID]) VALUES ('PC-5', @p0)", lCreditorID)
+
+        Assert.True(New clsEmailLog.PurchaseCredit(typConnection).EmailPurchaseCredit(lCreditID, "PC-5"))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Credit PC-5 from SUPP", "Credit_PC-5.pdf", "returns@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentWhoseTemplateHasNoSenderIsNotBuiltAndItsLineIsMarkedFailed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PurchaseOrder, EnumEmailLogDetailRunType.PurchaseOrder)
+        Dim lMailTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "PURCHASEORDER", EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER")
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(New cls_EmailDocumentTemplate With {.TemplateName = "Order", .TemplateForID = lMailTypeID, .Sender = "", .Subject = "Order <<ORDERNO>>", .Active = 1, .Filename = "PO", .DefaultPath = ""}, typConnection))
+        Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "sales@supplies.test")
+        Dim lOrderID As Long = Add(typConnection, "INSERT INTO [PurchaseOrder] ([OrderNo], [SupplierID]) VALUES ('PO-13', @p0)", lCreditorID)
+        Assert.True(New clsEmailLog.PurchaseOrder(typConnection).EmailPurchaseOrder(lOrderID, "PO-13"))
+
+        ' The run goes on; the line is set aside as failed, with no address, and the handler says why.
+        Assert.True(New clsEmailLog(typConnection).CreateOutstandingEmail())
+        Dim sFailedID As String = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.CreateEmailFailed, typConnection, ManageParameters.ReturnTypes.ID)
+        Assert.Equal(sFailedID, db.GetDataTable("SELECT [StatusID] FROM [EmailLogLines]").Rows(0)(0).ToString)
+        Assert.Equal(0L, CLng(db.GetDataTable("SELECT COUNT(*) FROM [EmailLogLineAddress]").Rows(0)(0)))
+        Assert.Contains("ValidateEmailTemplate", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
     Public Sub AMailRunIsSentAgainWithEachOfItsLinesAndAddresses()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
@@ -138,6 +176,100 @@ Public Class ServicesLaterJobsTests
         Assert.All(tblResent.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(lHeaderID, CLng(r("HeaderID"))))
         Assert.Equal(4L, CLng(db.GetDataTable("SELECT COUNT(*) FROM [EmailLogLines]").Rows(0)(0)))
         Assert.Equal(lInProgressID, CLng(db.GetDataTable("SELECT [StatusID] FROM [EmailLogHeader]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AMailLineIsWrittenWithItsAddressesAndItsBodyFilledInLater()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim lCreatedID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
+        Dim lPendingID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "PENDING", EnumEmailLogDetailStatus.Pending)
+        Assert.True(clsEmailLogHeader.InsertEmailLogHeader(New cls_EmailLogHeader With {.RunningNo = "EL0009", .Note = "Price list run"}, typConnection))
+        Dim lHeaderID As Long = db.Identity
+        Dim typLine As New cls_EmailLogLines With {.HeaderID = lHeaderID, .Subject = "Price list 2027", .RefNo = "PL-2027", .StatusID = lCreatedID, .GroupStatusID = lCreatedID}
+        Assert.True(clsEmailLogLines.InsertEmailLogLine_GetID(typLine, typConnection))
+        For Each sAddress In {"buyer@acme.test", "store@acme.test"}
+            Assert.True(clsEmailLogLineAddress.InsertEmailLogLineAddress(New cls_EmailLogLineAddress With {.EmailLogLineID = typLine.ID, .EmailAddress = sAddress, .StatusID = lCreatedID}, typConnection))
+        Next
+        Assert.Equal(0, clsEmailLogLines.GetEmailCount(60, typConnection))
+
+        ' The body is merged later, and the line and one of its addresses become pending.
+        typLine.Emailbody = "<p>Our prices from 1 March.</p>"
+        typLine.StatusID = lPendingID
+        typLine.GroupStatusID = lPendingID
+        Assert.True(clsEmailLogLines.UpdateEmailLogLines_Emailbody(typLine, typConnection))
+        Dim typAddress As cls_EmailLogLineAddress = clsEmailLogLineAddress.GetEmailLogLineAddress(" WHERE [EmailAddress] = 'store@acme.test'", typConnection)
+        typAddress.StatusID = lPendingID
+        Assert.True(clsEmailLogLineAddress.UpdateEmailLogLineAddress(typAddress, typConnection))
+
+        Dim typRead As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(typLine.ID, typConnection)
+        Assert.Equal("<p>Our prices from 1 March.</p>", typRead.Emailbody)
+        Assert.Equal("Price list 2027", typRead.Subject)
+        Assert.Equal({"buyer@acme.test " & lCreatedID, "store@acme.test " & lPendingID}, typRead.Addresses.Select(Function(a) a.EmailAddress & " " & a.StatusID).ToArray)
+        Assert.Equal(lPendingID, clsEmailLogLineAddress.GetEmailLogLineAddress(typAddress.ID, typConnection).StatusID)
+        Assert.True(clsEmailLogLineAddress.IsExist_EmailLogLineAddress("buyer@acme.test", typConnection, typAddress.ID))
+        Assert.False(clsEmailLogLineAddress.IsExist_EmailLogLineAddress("store@acme.test", typConnection, typAddress.ID))
+        Assert.Equal(1, clsEmailLogLines.GetEmailLogLinesDataSet(lHeaderID, typConnection).Tables(0).Rows.Count)
+        ' The send limit counts a pending line once for each address it goes to.
+        Assert.Equal(2, clsEmailLogLines.GetEmailCount(60, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADebtorsDefaultPhoneAndFaxAndTheUsersNameAreFoundForItsLetters()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPhoneTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active], [FlagField1]) VALUES ('TELEPHONE_TYPE', 'PHONE', 'Phone', 1, 0)")
+        Dim lFaxTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active], [FlagField1]) VALUES ('TELEPHONE_TYPE', 'FAX', 'Fax', 1, 1)")
+        Dim lDebtorID As Long = Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')")
+        Dim sAddPhone As String = "INSERT INTO [Telephone] ([TelephoneTypeID], [ReferenceID], [ReferenceType], [TelephoneNo], [IsDefault]) VALUES (@p0, @p1, @p2, @p3, @p4)"
+        Add(typConnection, sAddPhone, lPhoneTypeID, lDebtorID, CInt(ReferenceType.DEBTOR), "02 9000 0001", 0)
+        Add(typConnection, sAddPhone, lPhoneTypeID, lDebtorID, CInt(ReferenceType.DEBTOR), "02 9000 0002", 1)
+        Add(typConnection, sAddPhone, lFaxTypeID, lDebtorID, CInt(ReferenceType.DEBTOR), "02 9000 0009", 0)
+        ' A creditor's default number under the same ID is not the debtor's.
+        Add(typConnection, sAddPhone, lFaxTypeID, lDebtorID, CInt(ReferenceType.CREDITOR), "03 8000 0000", 1)
+        Dim lUserID As Long = Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('jo', 'Jo Citizen')")
+
+        Assert.Equal("02 9000 0002", clsDocumentTemplate.GetDefaultTelephoneNo(lDebtorID, typConnection))
+        Assert.Equal("02 9000 0009", clsDocumentTemplate.GetDefaultFaxNo(lDebtorID, typConnection))
+        Assert.Equal("", clsDocumentTemplate.GetDefaultFaxNo(lDebtorID + 1, typConnection))
+        Assert.Equal("Jo Citizen", clsDocumentTemplate.GetUserFullName(CStr(lUserID), typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnAuditEntryBroughtInKeepsItsUserAndTimeAndIsCorrected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typEntry As New cls_AuditLog With {.UserID = 7, .AuditTime = #3/2/2027 9:30:00 AM#, .SourceEnum = EnumAuditLog_SourceName.Debtor, .ActionEnum = EnumAuditLog_Action.Edit,
+                                               .ReferenceCode = "ACME", .Description = "Credit limit 5000"}
+        Assert.True(clsAuditLog.InsertAuditLog(typEntry, typConnection, False, True))
+        Dim typRead As cls_AuditLog = clsAuditLog.GetAuditLog(" WHERE [ReferenceCode] = 'ACME'", typConnection)
+        Assert.Equal({7L, #3/2/2027 9:30:00 AM#.Ticks}, {typRead.UserID, typRead.AuditTime.Ticks})
+
+        typRead.Description = "Credit limit 5000 (was 2000)"
+        Assert.True(clsAuditLog.UpdateAuditLog(typRead, typConnection))
+        Dim typAfter As cls_AuditLog = clsAuditLog.GetAuditLog(typRead.ID, typConnection)
+        Assert.Equal("Credit limit 5000 (was 2000)", typAfter.Description)
+        Assert.Equal({7L, #3/2/2027 9:30:00 AM#.Ticks}, {typAfter.UserID, typAfter.AuditTime.Ticks})
+        ' An entry of this session is the session's user's, whatever user it holds.
+        Assert.True(clsAuditLog.InsertAuditLog(New cls_AuditLog With {.UserID = 7, .SourceEnum = EnumAuditLog_SourceName.Debtor, .ActionEnum = EnumAuditLog_Action.Edit, .ReferenceCode = "ACME2"}, typConnection))
+        Assert.Equal(typConnection.chlHandler.UserID, clsAuditLog.GetAuditLog(" WHERE [ReferenceCode] = 'ACME2'", typConnection).UserID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnEmailAddressIsFoundForTheKindOfContactThatHoldsIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDebtorID As Long = Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')")
+        Dim lCreditorID As Long = Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name]) VALUES ('SUPP', 'Supplies Ltd')")
+        For Each typEmail In {New cls_Email With {.ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "o'neill@acme.test", .IsDefault = 1},
+                              New cls_Email With {.ReferenceID = lCreditorID, .ReferenceType = ReferenceType.CREDITOR, .EmailAddress = "o'neill@acme.test", .IsDefault = 1}}
+            Assert.True(typConnection.dbcConnector.ExecSQL(clsEmail.GetSQL_SaveEmail(typEmail, typConnection)))
+        Next
+
+        Assert.Equal(lDebtorID, clsEmail.GetEmail_EmailAddress(ReferenceType.DEBTOR, "o'neill@acme.test", typConnection).ReferenceID)
+        Assert.Equal(lCreditorID, clsEmail.GetEmail_EmailAddress(ReferenceType.CREDITOR, "o'neill@acme.test", typConnection).ReferenceID)
+        Assert.Equal(0L, clsEmail.GetEmail_EmailAddress(ReferenceType.PROSPECT, "o'neill@acme.test", typConnection).ReferenceID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
