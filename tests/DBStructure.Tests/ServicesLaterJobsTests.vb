@@ -74,6 +74,70 @@ Public Class ServicesLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A connection whose files go to an application server kept in memory, with the folder of one directory type.</summary>
+    Private Shared Function ConnectWithFileServer(sDirectoryTypeCode As String) As clsConnectionVars
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, sDirectoryTypeCode).ID
+        Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lTypeID, .DirectoryPath = "/srv/documents/" & sDirectoryTypeCode.ToLower}, typConnection))
+        typConnection.chlHandler.ServerInterface = New FileServerStandIn
+        Return typConnection
+    End Function
+
+    <Fact>
+    Public Sub ADocumentTemplatesBodyIsKeptOnTheServerAndLoadedBack()
+        Dim typConnection As clsConnectionVars = ConnectWithFileServer("DOCUMENT_TEMPLATE")
+        Dim bytBody() As Byte = System.Text.Encoding.ASCII.GetBytes("{\rtf1\ansi Dear <<DEBTORNAME>>, your account is overdue.}")
+
+        Assert.True(clsDocumentTemplate.SaveRTFToServer_ioStream(New MemoryStream(bytBody), "OVERDUE.rtf", eDirectoryType.DocumentTemplate, typConnection))
+
+        Assert.Equal(bytBody, clsDocumentTemplate.LoadRTF("OVERDUE.rtf", typConnection, False).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnEmailTemplatesBodyIsKeptOnTheServerAndLoadedBack()
+        Dim typConnection As clsConnectionVars = ConnectWithFileServer("EMAIL_TEMPLATE")
+        Dim bytBody() As Byte = System.Text.Encoding.ASCII.GetBytes("{\rtf1\ansi Please find invoice <<INVOICENO>> attached.}")
+
+        Assert.True(clsEmailDocumentTemplate.SaveRTFHtmlToServer_ioStream(New MemoryStream(bytBody), "12.RTF", "", typConnection))
+
+        Assert.Equal(bytBody, clsEmailDocumentTemplate.LoadRTF("12.RTF", typConnection).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASupportNotesDocumentIsStoredOnTheServerAndCopiedBackToDisk()
+        Dim typConnection As clsConnectionVars = ConnectWithFileServer("ISSUE_DOCUMENT")
+        ' The support location that lists a note's documents is the issue documents' folder.
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SUPPORT_LOCATION', 'DocumentSupportNotePathway', 'Support note documents', @p0)",
+            clsDirectoryConfig.GetDirectoryPath(eDirectoryType.IssueDocument, typConnection))
+        Dim sLocal As String = Path.Combine(Path.GetTempPath(), "ServicesLaterJobsTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sLocal)
+        File.WriteAllText(sLocal & "notes.rtf", "{\rtf1\ansi Call back on Monday.}")
+
+        Assert.True(clsDocument_Support_Note.SaveRTFToServer("notes.rtf", sLocal, "SN-4_notes.rtf", typConnection))
+
+        Assert.Equal("{\rtf1\ansi Call back on Monday.}", System.Text.Encoding.ASCII.GetString(clsDocument_Support_Note.LoadDocumentListRTF("SN-4_notes.rtf", typConnection).ToArray))
+        Assert.True(clsDocument_Support_Note.SaveRTFToLocalDisk("SN-4_notes.rtf", sLocal & "copy.rtf", "DocumentSupportNotePathway", typConnection))
+        Assert.Equal("{\rtf1\ansi Call back on Monday.}", File.ReadAllText(sLocal & "copy.rtf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sLocal, True)
+    End Sub
+
+    <Fact>
+    Public Sub APrintLayoutsNameIsTakenOnlyByAnotherLayout()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "PickSlip", .LastUpdated = Now, .Report = "<REPORT></REPORT>"}, typConnection))
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "PackSlip", .LastUpdated = Now, .Report = "<REPORT></REPORT>"}, typConnection))
+        Dim lPickSlipID As Long = clsPrintingFormat.GetPrintingFormat(" WHERE [Name] = 'PickSlip'", typConnection).ID
+
+        Assert.False(clsPrintingFormat.IsExist_PrintingFormat("PickSlip", typConnection, lPickSlipID))
+        Assert.True(clsPrintingFormat.IsExist_PrintingFormat("PackSlip", typConnection, lPickSlipID))
+        Assert.True(clsPrintingFormat.IsExist_PrintingFormat("PickSlip", typConnection))
+        Assert.False(clsPrintingFormat.IsExist_PrintingFormat("Label", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     <Fact>
     Public Sub EmailTemplateIsEditedAndFoundForItsDocumentType()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -110,6 +174,47 @@ Public Class ServicesLaterJobsTests
         Assert.True(New clsEmailLog.PurchaseForecast(typConnection).EmailPurchaseForecast(lOrderID, "PO-12"))
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "Forecast PO-12", "FC_PO-12.pdf", "planning@supplies.test")
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseOrdersMailIsSentWithTheOrderPrintedToPdfAsItsAttachment()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PurchaseOrder, EnumEmailLogDetailRunType.PurchaseOrder)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER", "Order <<ORDERNO>>", "PO_<<ORDERNO>>")
+        Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "sales@supplies.test")
+        ' The order, saved as the program saves it, and its print format: a page with its header, one row a line, and its footer.
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"},
+                                                                          .OperationAddress = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}}, typConnection))
+        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_ORDER", "PurchaseOrder", "OrderNo", "PO")
+        Dim lProductID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')")
+        Dim lUOMID As Long = TestDatabase.AddParam(typConnection, "UOM", "CTN", 0)
+        Add(typConnection, "INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@p0, @p1, 12)", lProductID, lUOMID)
+        Dim lUserID As Long = Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')")
+        Dim typOrder As New cls_PurchaseOrder With {.SupplierID = lCreditorID, .SupplierName = "Supplies Ltd", .WarehouseID = 1, .OrderDate = #2026-04-01#, .Reference = "Q-1",
+                                                    .OrderTypeID = TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_TYPE", "STD", 0), .EnteredByID = lUserID,
+                                                    .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
+        typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        Dim sAddSection As String = "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_ORDER_PRINT_FORMAT', @p0, @p0, @p1, @p2, @p3, 100, @p4)"
+        Add(typConnection, sAddSection, "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Order %OrderNo%</LABEL>", 20, 100, Now)
+        Add(typConnection, sAddSection, "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL>", 8, 0, Now)
+        Add(typConnection, sAddSection, "DOCUMENT_FOOTER", "</REPORT>", 10, 0, Now)
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, lUserID)
+        Dim sOrderNo As String = db.GetDataTable("SELECT [OrderNo] FROM [PurchaseOrder]").Rows(0)(0).ToString
+        Assert.True(New clsEmailLog.PurchaseOrder(typConnection).EmailPurchaseOrder(typOrder.ID, sOrderNo))
+        Dim objLog As New clsEmailLog(typConnection)
+        Assert.True(objLog.CreateOutstandingEmail())
+
+        ' As the mail is sent, its attachment is the order printed to PDF under the line's file name.
+        Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(db.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)
+        Dim sOutput As String = Path.Combine(sFolder, "out") & Path.DirectorySeparatorChar
+        Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
+        Assert.Equal({"PO_" & sOrderNo & ".pdf"}, lstAttachments.Select(Function(a) a.Name).ToArray)
+        lstAttachments.ForEach(Sub(a) a.Dispose())
+        Assert.StartsWith("%PDF", File.ReadAllText(sOutput & "PO_" & sOrderNo & ".pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
     End Sub
 
     <Fact>
