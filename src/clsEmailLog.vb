@@ -1659,14 +1659,11 @@ Public Class clsEmailLog
             End Try
         End Function
 
-        ''' <summary>
-        ''' This overload sets no export type, so the header keeps the default -1.
-        ''' </summary>
         Public Function EmailCustomerOrder(ByVal typCustomerOrderID As List(Of Long)) As Boolean
             EmailCustomerOrder = False
 
             Try
-                EmailCustomerOrder = CreateEmailLog(EnumEmailLogRunType.CustomerOrder, typCustomerOrderID, _typConnection, EnumEmailLogDetailRunType.CustomerOrder)
+                EmailCustomerOrder = CreateEmailLog(EnumEmailLogRunType.CustomerOrder, typCustomerOrderID, _typConnection, EnumEmailLogDetailRunType.CustomerOrder, eEmailAndExportType:=EnumEmailAndExportType.CustomerOrder)
             Catch ex As Exception
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             End Try

@@ -1,0 +1,54 @@
+''' <summary>More of the services' later jobs: a master document kept on the server, customer orders queued together, and a widget line's code checked.</summary>
+Partial Public Class ServicesLaterJobsTests
+
+    <Fact>
+    Public Sub AMasterDocumentIsCopiedFromDiskToTheServerAndLoadedBack()
+        Dim typConnection As clsConnectionVars = ConnectWithFileServer("DOCUMENT_MASTER")
+        Dim sLocal As String = Path.Combine(Path.GetTempPath(), "ServicesLaterJobsTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sLocal)
+        File.WriteAllText(Path.Combine(sLocal, "letter.rtf"), "{\rtf1\ansi Dear customer,}")
+
+        ' The local file is stored under its new name in the documents' folder.
+        Assert.True(clsDocumentTemplate.SaveRtfToServer(eDirectoryType.DocumentMaster, "letter.rtf", sLocal, "ACME_letter.rtf", typConnection))
+
+        Assert.Equal("{\rtf1\ansi Dear customer,}", System.Text.Encoding.ASCII.GetString(clsDocumentTemplate.LoadDocumentMasterRTF("ACME_letter.rtf", typConnection).ToArray))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sLocal, True)
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrdersQueuedTogetherAreEachMailedToTheirCustomerByTheGenericBuilder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrder, EnumEmailLogDetailRunType.CustomerOrder)
+        Dim lDebtorTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "DEBTOR", ReferenceType.DEBTOR)
+        Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_RECEIVER', 'SELECT [CustomerID] AS [ReceiverID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order receiver')")
+        Dim lMailTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [NumField4], [FlagField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @p0, @p1, @p2, 1, 'MAILMERGE_CUSTOMER_ORDER')",
+                                      CInt(EnumEmailAndExportType.CustomerOrder), lDebtorTypeID, lStatementID)
+        EmailJobsTests.AddTemplate(typConnection, sFolder, lMailTypeID, "Order <<ORDERNO>> despatched", "Docket_<<ORDERNO>>")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
+        Dim lOrderID As Long = Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [CustomerID], [Reference]) VALUES ('CO-8', @p0, 'PO 56')", lDebtorID)
+
+        Assert.True(New clsEmailLog.CustomerOrder(typConnection).EmailCustomerOrder(New List(Of Long) From {lOrderID}))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Order CO-8 despatched", "Docket_CO-8.pdf", "orders@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub AWidgetLinesCodeIsTakenOnlyByAnotherLineOfAnyWidget()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typSales As New cls_Widget With {.Code = "SALES", .Description = "Sales today"}
+        typSales.Lines.Add(New cls_WidgetLine With {.ProductID = 11, .Textifled1 = "WIDGETS"})
+        Dim typStock As New cls_Widget With {.Code = "STOCK", .Description = "Stock on hand"}
+        typStock.Lines.Add(New cls_WidgetLine With {.ProductID = 12, .Textifled1 = "BOLTS"})
+        Assert.True(clsWidget.InsertWidget(typSales, typConnection))
+        Assert.True(clsWidget.InsertWidget(typStock, typConnection))
+        Dim lLineID As Long = clsWidget.GetWidget(typSales.ID, typConnection).Lines(0).ID
+
+        Assert.False(clsWidgetLine.IsExist_WidgetLine("WIDGETS", typConnection, lLineID))
+        Assert.True(clsWidgetLine.IsExist_WidgetLine("BOLTS", typConnection, lLineID))
+        Assert.True(clsWidgetLine.IsExist_WidgetLine("WIDGETS", typConnection))
+        Assert.False(clsWidgetLine.IsExist_WidgetLine("NUTS", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
