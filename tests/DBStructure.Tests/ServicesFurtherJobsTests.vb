@@ -195,4 +195,130 @@ Public Class ServicesFurtherJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ASyncRunStampsItsTimesAndLastPostOnTheClasssConfigAndStatus()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typConfig As New cls_SyncConfig With {.FullClassName = "DBStructure.cls_Debtor", .GUID = Guid.NewGuid, .Active = True, .ChunkSizeGET = 10}
+        Assert.True(clsSyncConfig.InsertSyncConfig(typConfig, typConnection))
+        Assert.True(clsSyncLogStatus.InsertSyncLogStatus(New cls_SyncLogStatus With {.ClassName = "cls_Debtor", .WarehouseID = 1, .SyncConfigID = typConfig.ID}, typConnection))
+        Dim dtoRequest As New DateTimeOffset(2026, 5, 4, 14, 5, 9, TimeSpan.FromHours(2))
+        typConfig.SyncRequestDateTime = dtoRequest
+        typConfig.LastGetSyncDateTime = dtoRequest.AddMinutes(1)
+        typConfig.LastPostSyncDateTime = dtoRequest.AddMinutes(2)
+        typConfig.LastPostSyncGUID = Guid.NewGuid
+
+        Dim clsRun As New clsSync()
+        clsRun.UpdateSyncRequestDateTime(typConnection, typConfig)
+        clsRun.UpdateLastGetSyncDateTime(typConnection, typConfig)
+        clsRun.UpdateLastPostSyncGUID(typConnection, typConfig)
+        clsRun.UpdateLastPostSyncDateTime(typConnection, typConfig)
+
+        Dim typRead As cls_SyncConfig = clsSyncConfig.Populate_SyncConfig(typConnection.dbcConnector.GetDataSet(clsSyncConfig.GetSQL_SyncConfig(typConnection, " WHERE [ID] = " & typConfig.ID)), typConnection)
+        Assert.Equal(dtoRequest, typRead.SyncRequestDateTime)
+        Assert.Equal(dtoRequest.AddMinutes(1), typRead.LastGetSyncDateTime)
+        Assert.Equal(dtoRequest.AddMinutes(2), typRead.LastPostSyncDateTime)
+        Assert.Equal(typConfig.LastPostSyncGUID, typRead.LastPostSyncGUID)
+        Dim typStatus As cls_SyncLogStatus = clsSyncLogStatus.GetSyncLogStatus(" WHERE [ClassName] = 'cls_Debtor'", typConnection)
+        Assert.Equal(dtoRequest, typStatus.SyncRequestDateTime)
+        ' The status moves on through its own update.
+        typStatus.SyncStatus = SyncStatus.Completed
+        Assert.True(clsSyncLogStatus.UpdateSyncLogStatus(typStatus, typConnection))
+        Assert.Equal(SyncStatus.Completed, clsSyncLogStatus.GetSyncLogStatus(typStatus.ID, typConnection).SyncStatus)
+        ' A site whose database version differs from the server's is refused.
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYS_PREFERENCES', 'CurrentVersion', 'Version', 7.25)")
+        Assert.Equal(7.25D, clsRun.GetDBVersion(typConnection))
+        Assert.False(clsRun.IsDBVersionInValid(clsRun.GetDBVersion(typConnection), 7.25D))
+        Assert.True(clsRun.IsDBVersionInValid(clsRun.GetDBVersion(typConnection), 7.2D))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASupportNotesRemindersAndHandOffsAreMarkedOnIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'SUPPORT_NOTES', 'Support notes', 'Support_Notes', 'TxnNo', 'SN', 5, 1, 1)")
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Slow screens", .TxnDate = #2026-06-01#, .TxnTime = #2026-06-01 10:00:00#, .SupportLines = {}}
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Assert.Equal("SN00001", clsSupport_Notes.GetSupportNo(typNote.ID, typConnection))
+        Assert.Equal("", clsSupport_Notes.GetSupportNo(typNote.ID + 1, typConnection))
+        ' The next number comes from the statement the note's insert embeds.
+        Assert.Equal("SN00002", Scalar(typConnection, clsSupport_Notes.GetSupport_NotesNo(typConnection)))
+
+        Assert.True(clsSupport_Notes.UpdateSupportNotes_ReminderEmailSent(typNote.ID, typConnection))
+        Assert.True(clsSupport_Notes.UpdateSupportNotes_ReminderEmailSent(typNote.ID, typConnection))
+        clsSupport_Notes.SetEmailedToLP(typNote.ID, typConnection)
+        clsSupport_Notes.SetEmailedToJira(typNote.ID, typConnection)
+
+        Dim rowNote As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [NumRemindersSent], [LastReminderSent], [EmailedToLP], [EmailedToTRL], [EmailedToJIRA] FROM [Support_Notes] WHERE [ID] = @p0", New Hashtable From {{"@p0", typNote.ID}}).Rows(0)
+        Assert.Equal(2L, CLng(rowNote("NumRemindersSent")))
+        Assert.False(IsDBNull(rowNote("LastReminderSent")))
+        Assert.Equal({1L, 0L, 1L}, {CLng(rowNote("EmailedToLP")), CLng(rowNote("EmailedToTRL")), CLng(rowNote("EmailedToJIRA"))})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASyncSitesDatabaseAndJobAreEditedInPlaceAndARecordsTimeCorrected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsSYN_Database.InsertSYN_Database(New cls_SYN_Database With {.Code = "SITE1", .Name = "Site one", .DBServerAddress = "localhost", .DBServerPortNo = "1433", .DBName = "site1", .DBUserName = "sync"}, typConnection))
+        Dim typDatabase As cls_SYN_Database = clsSYN_Database.GetSYN_Database(" WHERE [Code] = 'SITE1'", typConnection)
+        Assert.True(clsSYN_Job.InsertSYN_Job(New cls_SYN_Job With {.Code = "PRODUCTS", .Description = "Send products", .DBReferenceID = typDatabase.ID, .SQLStatement = "SELECT * FROM [Product]"}, typConnection))
+        Dim typJob As cls_SYN_Job = clsSYN_Job.GetSYN_Job(" WHERE [Code] = 'PRODUCTS'", typConnection)
+        Assert.True(clsSYN_Records.InsertSYN_Records(New cls_SYN_Records With {.JogLogID = 3, .ReferenceTypeID = 1, .ReferenceID = 77, .SyncDateTime = #2026-05-04 09:01:00#}, typConnection))
+
+        typDatabase.DBServerAddress = "site1.local"
+        typDatabase.DBName = "site1_live"
+        Assert.True(clsSYN_Database.UpdateSYN_Database(typDatabase, typConnection))
+        typJob.SQLStatement = "SELECT * FROM [Product] WHERE [Active] = 1"
+        Assert.True(clsSYN_Job.UpdateSYN_Job(typJob, typConnection))
+        Dim typRecord As cls_SYN_Records = clsSYN_Records.GetSYN_Records(" WHERE [JogLogID] = 3", typConnection)
+        typRecord.SyncDateTime = #2026-05-04 09:05:00#
+        Assert.True(clsSYN_Records.UpdateSYN_Records(typRecord, typConnection))
+
+        Dim typReadDatabase As cls_SYN_Database = clsSYN_Database.GetSYN_Database(typDatabase.ID, typConnection)
+        Assert.Equal("site1.local", typReadDatabase.DBServerAddress)
+        Assert.Equal("site1_live", typReadDatabase.DBName)
+        Assert.Equal("SELECT * FROM [Product] WHERE [Active] = 1", clsSYN_Job.GetSYN_Job(typJob.ID, typConnection).SQLStatement)
+        Assert.Equal(#2026-05-04 09:05:00#, clsSYN_Records.GetSYN_Records(typRecord.ID, typConnection).SyncDateTime)
+        Assert.Equal(1L, CLng(Scalar(typConnection, "SELECT COUNT(*) FROM [SYN_Database]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AParameterGroupsRowsAreLookedUpByFlagNumberAndCondition()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lRoadID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1], [NumField1], [Active]) VALUES ('FREIGHT_TYPE', 'ROAD', 'Road', 1, 2.5, 1)")
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1], [NumField1], [Active]) VALUES ('FREIGHT_TYPE', 'AIR', 'Air', 0, 4, 1)")
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1], [NumField1], [Active]) VALUES ('FREIGHT_TYPE', 'SEA', 'Sea', 1, 9, 0)")
+
+        Assert.True(clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.ID, lRoadID, ManageParameters.ReturnTypes.FlagField1))
+        Assert.False(clsParamVar.GetFlag(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.Code, "AIR", ManageParameters.ReturnTypes.FlagField1))
+        Assert.Equal(2.5D, clsParamVar.GetNumericValue(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.Code, "ROAD", ManageParameters.ReturnTypes.NumField1))
+        Assert.Equal(0D, clsParamVar.GetNumericValue(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.Code, "SEA", ManageParameters.ReturnTypes.NumField1, False, True))
+        Assert.Equal(4D, clsParamVar.GetNumericValueByRowFilter(typConnection, "FREIGHT_TYPE", "NumField1 > 3 AND Active = 1", ManageParameters.ReturnTypes.NumField1))
+        ' Lists by condition keep to the active rows; the grid view lists them all, by code.
+        Assert.Equal({"ROAD"}, clsParamVar.GetParamList_Condition(typConnection, "FREIGHT_TYPE", "FlagField1 = 1").Select(Function(x) x.Code).ToArray())
+        Assert.Equal({"AIR", "ROAD", "SEA"}, clsParamVar.GetParamDataView(typConnection, "FREIGHT_TYPE", False, True).Cast(Of DataRowView).Select(Function(r) r("Code").ToString).ToArray())
+        Assert.Equal({"AIR", "ROAD"}, clsParamVar.GetDataset(typConnection, "FREIGHT_TYPE", True, True).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Code").ToString).ToArray())
+        Assert.Equal("Sea", clsParamVar.GetDataset(typConnection, "FREIGHT_TYPE", ManageParameters.ReturnTypes.Code, "SEA").Tables(0).Rows(0)("Description").ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ARecordsUpdateHistoryFollowsItToItsNewID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lUserID As Long = Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')")
+        Dim objLog As New clsUserUpdateLog(eUserUpdateReferenceType.FML_QC_IntervalHeader, typConnection)
+        Dim objOtherLog As New clsUserUpdateLog(eUserUpdateReferenceType.FML_QA_AnswersHeader, typConnection)
+        Assert.True(objLog.StampUserUpdate(eUserUpdateType.Created, 42, 0, lUserID, #2026-03-01 08:00#))
+        Assert.True(objLog.StampUserUpdate(eUserUpdateType.UpdateSaved, 42, 0, lUserID, #2026-03-02 09:00#))
+        Assert.True(objOtherLog.StampUserUpdate(eUserUpdateType.Created, 42, 0, lUserID, #2026-03-01 08:00#))
+
+        ' Only this reference type's entries move to the new ID.
+        Assert.True(objLog.ReplaceIDValues(New Hashtable From {{42L, 205L}}))
+        Assert.Equal(0L, objLog.GetUserUpdateLog(" WHERE [ReferenceID] = 42 AND [ReferenceTypeID] = " & objLog.GetRecentLogEntry(205, eUserUpdateType.Created).ReferenceTypeID).ID)
+        Assert.Equal(#2026-03-02 09:00#, objLog.GetUserUpdateLog(" WHERE [ReferenceID] = 205 ORDER BY [UpdateDate] DESC").UpdateDate)
+        Assert.Equal(#2026-03-01 08:00#, objOtherLog.GetRecentLogEntry(42, eUserUpdateType.Created).UpdateDate)
+        Assert.Equal(3L, CLng(Scalar(typConnection, "SELECT COUNT(*) FROM [UserUpdateLog]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
