@@ -887,6 +887,27 @@ Friend Module TSqlBatch
     End Sub
 
     ''' <summary>
+    ''' (VALUES (...), ...) [AS] R(c1, c2): SQLite names a VALUES table's columns column1, column2, ... and takes no
+    ''' column list after its alias: (SELECT column1 AS c1, column2 AS c2 FROM (VALUES (...), ...)) [AS] R.
+    ''' </summary>
+    Private Sub RewriteValuesColumns(lst As List(Of Token))
+        For i As Integer = lst.Count - 1 To 0 Step -1
+            Dim iValues = NextSignificant(lst, i)
+            If Not lst(i).IsSymbol("(") OrElse iValues < 0 OrElse Not lst(iValues).IsWord("VALUES") Then Continue For
+            Dim iClose = MatchingParen(lst, i)
+            Dim iAlias = NextSignificant(lst, iClose)
+            If iAlias >= 0 AndAlso lst(iAlias).IsWord("AS") Then iAlias = NextSignificant(lst, iAlias)
+            Dim iNames = If(iAlias >= 0, NextSignificant(lst, iAlias), -1)
+            If iNames < 0 OrElse Not lst(iNames).IsSymbol("(") Then Continue For
+            Dim iNamesClose = MatchingParen(lst, iNames)
+            Dim lstColumns = SplitTopLevel(lst, iNames + 1, iNamesClose - 1).Select(Function(lstName, k) "column" & (k + 1) & " AS " & Join(lstName, 0, lstName.Count - 1).Trim())
+            lst.RemoveRange(iNames, iNamesClose - iNames + 1)
+            lst.Insert(iClose, New Token(TokenKind.Symbol, ")"))
+            lst.InsertRange(i + 1, Tokenize("SELECT " & String.Join(", ", lstColumns) & " FROM ("))
+        Next
+    End Sub
+
+    ''' <summary>
     ''' DELETE a FROM ... T [AS] a ... [WHERE w] (or DELETE T FROM ... T [AS a] ...): SQLite's DELETE takes one table,
     ''' so the rows go by rowid: DELETE FROM T WHERE rowid IN (SELECT a.rowid FROM ... [WHERE w]).
     ''' </summary>
@@ -934,6 +955,7 @@ Friend Module TSqlBatch
         RewriteDateTextComparisons(lst)
         RewriteApply(lst)
         RewriteForXmlPath(lst)
+        RewriteValuesColumns(lst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("UPDATE") Then RewriteUpdateFrom(lst, iFirst)
         If iFirst >= 0 AndAlso lst(iFirst).IsWord("DELETE") Then RewriteDeleteFrom(lst, iFirst)
 
