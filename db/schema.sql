@@ -741,7 +741,8 @@ CREATE TABLE [SalesOrder] (
     [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [AllowReceiptByCarton] INT NOT NULL DEFAULT 0,
     [ActualDespatchDate] DATETIME NULL,
-    [StockReOrderID] INT NOT NULL DEFAULT 0
+    [StockReOrderID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- The GL calendar: one row a period of a GL year, with an open/closed status (a GL_PERIOD_STATUS
@@ -2454,7 +2455,8 @@ CREATE TABLE [WMS_StockTransaction] (
     [isExported] INT NOT NULL DEFAULT 0,
     [IsProcessed] INT NOT NULL DEFAULT 0,
     [DocDateOpenBalQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [TxnDateOpenBalQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [TxnDateOpenBalQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- Transport (TMS): drivers, fleet (vehicles) and vehicle types, each with its text by language.

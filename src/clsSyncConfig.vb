@@ -111,7 +111,7 @@ Public Class clsSyncConfig
 
                 'get warehouse Id
                 Dim warehouseId As Long = drWarehouse("ID")
-                Dim warehouseGUID As Guid = Guid.Parse(drWarehouse("GUID"))
+                Dim warehouseGUID As Guid = Guid.Parse(drWarehouse("GUID").ToString)
                 Dim typWarehouse As cls_WMS_Warehouse = clsWarehouse.GetWarehouseForGUID(typConnection, warehouseGUID)
                 If typWarehouse IsNot Nothing Then
                     'Filter the data view based on the warehouse Id

@@ -79,7 +79,7 @@ Public Class cls_ParamSync
         Catch ex As Exception
             ' After the handler runs, the function returns Nothing, so callers must allow for a
             ' missing result.
-            _gchlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
     ''' <summary>
@@ -127,7 +127,7 @@ Public Class cls_ParamSync
             Next
             Return ReturnValue
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
     ''' <summary>
@@ -140,7 +140,7 @@ Public Class cls_ParamSync
         Try
             sqlStatement.AppendLine("IF EXISTS (SELECT [GUID] FROM ")
             sqlStatement.AppendLine(syncConfig.TableName)
-            sqlStatement.AppendLine("WHERE GUID = " & typConnection.dbcConnector.Str2SQL(CStr(row("GUID"))) & ")")
+            sqlStatement.AppendLine("WHERE GUID = " & typConnection.dbcConnector.Str2SQL(row("GUID").ToString) & ")")
 
             sqlStatement.AppendLine("BEGIN ")
 
@@ -152,7 +152,7 @@ Public Class cls_ParamSync
             sqlStatement.AppendLine(strUpdateField)
 
             sqlStatement.AppendLine(" WHERE ")
-            sqlStatement.AppendLine(" GUID = " & typConnection.dbcConnector.Str2SQL(CStr(row("GUID"))))
+            sqlStatement.AppendLine(" GUID = " & typConnection.dbcConnector.Str2SQL(row("GUID").ToString))
             sqlStatement.AppendLine("END ")
 
             sqlStatement.AppendLine("ELSE ")
@@ -164,7 +164,7 @@ Public Class cls_ParamSync
             Return sqlStatement.ToString
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
     ''' <summary>
@@ -308,7 +308,7 @@ Public Class cls_ParamSync
             Result.IsSuccessful = True
             Return Result
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
     ''' <summary>
@@ -333,7 +333,7 @@ Public Class cls_ParamSync
                     If row(cf.Name) Is DBNull.Value Then
                         valueList.Append("NULL,")
                     Else
-                        Dim strValue As String = CStr(row(cf.Name))
+                        Dim strValue As String = row(cf.Name).ToString
 
                         If cf.Name.ToUpper.StartsWith("NumField".ToUpper) Then
                             ' The first run of digits in the name gives the counter. For example,
@@ -370,7 +370,7 @@ Public Class cls_ParamSync
                                 Case GetType(DateTime)
                                     valueList.Append(typConnection.dbcConnector.Date2SQL(CDate(row(cf.Name))) & ",")
                                 Case GetType(System.Guid)
-                                    valueList.Append(typConnection.dbcConnector.Str2SQL(CStr(row(cf.Name))) & ",")
+                                    valueList.Append(typConnection.dbcConnector.Str2SQL(row(cf.Name).ToString) & ",")
                                 Case GetType(DBConnector.YesNoType)
                                     valueList.Append(typConnection.dbcConnector.Str2SQL(CStr(row(cf.Name))) & ",")
                             End Select
@@ -394,7 +394,7 @@ Public Class cls_ParamSync
             Return sqlStatement.ToString
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
     ''' <summary>
@@ -455,7 +455,7 @@ Public Class cls_ParamSync
             Return sqlStatement.ToString
 
         Catch ex As Exception
-            _gchlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
     ''' <summary>

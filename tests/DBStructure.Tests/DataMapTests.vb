@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class DataMapTests
 
-    Private Const OrdersXsd As String =
+    Friend Const OrdersXsd As String =
         "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf &
         "<xs:schema id=""Orders"" xmlns="""" xmlns:xs=""http://www.w3.org/2001/XMLSchema"" xmlns:msdata=""urn:schemas-microsoft-com:xml-msdata"">" & vbCrLf &
         "  <xs:element name=""Orders"" msdata:IsDataSet=""true"">" & vbCrLf &
@@ -24,7 +24,7 @@ Public Class DataMapTests
         "  </xs:element>" & vbCrLf &
         "</xs:schema>"
 
-    Private Shared Function AddParam(typConnection As clsConnectionVars, sParam As String, sCode As String, sColumns As String, sValues As String) As Long
+    Friend Shared Function AddParam(typConnection As clsConnectionVars, sParam As String, sCode As String, sColumns As String, sValues As String) As Long
         Dim dbc = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code]" & sColumns & ") VALUES (" & dbc.Str2SQL(sParam) & ", " & dbc.Str2SQL(sCode) & sValues & ")"))
         Return dbc.Identity

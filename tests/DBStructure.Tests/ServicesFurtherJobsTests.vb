@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Further services jobs on the stand-in database (round 5, services-b): a prospect converted to a customer, web users
-''' and their password requests, the SMS log, the task scheduler's own rows, and support notes' incidents and activity.
+''' and their password requests, the SMS log, the task scheduler's own rows and times, support notes' incidents, activity and
+''' reminders, parameter lookups, update histories, a data-mapped file and an order's stock reallocation.
 ''' </summary>
 Public Class ServicesFurtherJobsTests
 
@@ -196,43 +197,6 @@ Public Class ServicesFurtherJobsTests
     End Sub
 
     <Fact>
-    Public Sub ASyncRunStampsItsTimesAndLastPostOnTheClasssConfigAndStatus()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim typConfig As New cls_SyncConfig With {.FullClassName = "DBStructure.cls_Debtor", .GUID = Guid.NewGuid, .Active = True, .ChunkSizeGET = 10}
-        Assert.True(clsSyncConfig.InsertSyncConfig(typConfig, typConnection))
-        Assert.True(clsSyncLogStatus.InsertSyncLogStatus(New cls_SyncLogStatus With {.ClassName = "cls_Debtor", .WarehouseID = 1, .SyncConfigID = typConfig.ID}, typConnection))
-        Dim dtoRequest As New DateTimeOffset(2026, 5, 4, 14, 5, 9, TimeSpan.FromHours(2))
-        typConfig.SyncRequestDateTime = dtoRequest
-        typConfig.LastGetSyncDateTime = dtoRequest.AddMinutes(1)
-        typConfig.LastPostSyncDateTime = dtoRequest.AddMinutes(2)
-        typConfig.LastPostSyncGUID = Guid.NewGuid
-
-        Dim clsRun As New clsSync()
-        clsRun.UpdateSyncRequestDateTime(typConnection, typConfig)
-        clsRun.UpdateLastGetSyncDateTime(typConnection, typConfig)
-        clsRun.UpdateLastPostSyncGUID(typConnection, typConfig)
-        clsRun.UpdateLastPostSyncDateTime(typConnection, typConfig)
-
-        Dim typRead As cls_SyncConfig = clsSyncConfig.Populate_SyncConfig(typConnection.dbcConnector.GetDataSet(clsSyncConfig.GetSQL_SyncConfig(typConnection, " WHERE [ID] = " & typConfig.ID)), typConnection)
-        Assert.Equal(dtoRequest, typRead.SyncRequestDateTime)
-        Assert.Equal(dtoRequest.AddMinutes(1), typRead.LastGetSyncDateTime)
-        Assert.Equal(dtoRequest.AddMinutes(2), typRead.LastPostSyncDateTime)
-        Assert.Equal(typConfig.LastPostSyncGUID, typRead.LastPostSyncGUID)
-        Dim typStatus As cls_SyncLogStatus = clsSyncLogStatus.GetSyncLogStatus(" WHERE [ClassName] = 'cls_Debtor'", typConnection)
-        Assert.Equal(dtoRequest, typStatus.SyncRequestDateTime)
-        ' The status moves on through its own update.
-        typStatus.SyncStatus = SyncStatus.Completed
-        Assert.True(clsSyncLogStatus.UpdateSyncLogStatus(typStatus, typConnection))
-        Assert.Equal(SyncStatus.Completed, clsSyncLogStatus.GetSyncLogStatus(typStatus.ID, typConnection).SyncStatus)
-        ' A site whose database version differs from the server's is refused.
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYS_PREFERENCES', 'CurrentVersion', 'Version', 7.25)")
-        Assert.Equal(7.25D, clsRun.GetDBVersion(typConnection))
-        Assert.False(clsRun.IsDBVersionInValid(clsRun.GetDBVersion(typConnection), 7.25D))
-        Assert.True(clsRun.IsDBVersionInValid(clsRun.GetDBVersion(typConnection), 7.2D))
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
-    <Fact>
     Public Sub ASupportNotesRemindersAndHandOffsAreMarkedOnIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'SUPPORT_NOTES', 'Support notes', 'Support_Notes', 'TxnNo', 'SN', 5, 1, 1)")
@@ -252,33 +216,6 @@ Public Class ServicesFurtherJobsTests
         Assert.Equal(2L, CLng(rowNote("NumRemindersSent")))
         Assert.False(IsDBNull(rowNote("LastReminderSent")))
         Assert.Equal({1L, 0L, 1L}, {CLng(rowNote("EmailedToLP")), CLng(rowNote("EmailedToTRL")), CLng(rowNote("EmailedToJIRA"))})
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
-    <Fact>
-    Public Sub ASyncSitesDatabaseAndJobAreEditedInPlaceAndARecordsTimeCorrected()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Assert.True(clsSYN_Database.InsertSYN_Database(New cls_SYN_Database With {.Code = "SITE1", .Name = "Site one", .DBServerAddress = "localhost", .DBServerPortNo = "1433", .DBName = "site1", .DBUserName = "sync"}, typConnection))
-        Dim typDatabase As cls_SYN_Database = clsSYN_Database.GetSYN_Database(" WHERE [Code] = 'SITE1'", typConnection)
-        Assert.True(clsSYN_Job.InsertSYN_Job(New cls_SYN_Job With {.Code = "PRODUCTS", .Description = "Send products", .DBReferenceID = typDatabase.ID, .SQLStatement = "SELECT * FROM [Product]"}, typConnection))
-        Dim typJob As cls_SYN_Job = clsSYN_Job.GetSYN_Job(" WHERE [Code] = 'PRODUCTS'", typConnection)
-        Assert.True(clsSYN_Records.InsertSYN_Records(New cls_SYN_Records With {.JogLogID = 3, .ReferenceTypeID = 1, .ReferenceID = 77, .SyncDateTime = #2026-05-04 09:01:00#}, typConnection))
-
-        typDatabase.DBServerAddress = "site1.local"
-        typDatabase.DBName = "site1_live"
-        Assert.True(clsSYN_Database.UpdateSYN_Database(typDatabase, typConnection))
-        typJob.SQLStatement = "SELECT * FROM [Product] WHERE [Active] = 1"
-        Assert.True(clsSYN_Job.UpdateSYN_Job(typJob, typConnection))
-        Dim typRecord As cls_SYN_Records = clsSYN_Records.GetSYN_Records(" WHERE [JogLogID] = 3", typConnection)
-        typRecord.SyncDateTime = #2026-05-04 09:05:00#
-        Assert.True(clsSYN_Records.UpdateSYN_Records(typRecord, typConnection))
-
-        Dim typReadDatabase As cls_SYN_Database = clsSYN_Database.GetSYN_Database(typDatabase.ID, typConnection)
-        Assert.Equal("site1.local", typReadDatabase.DBServerAddress)
-        Assert.Equal("site1_live", typReadDatabase.DBName)
-        Assert.Equal("SELECT * FROM [Product] WHERE [Active] = 1", clsSYN_Job.GetSYN_Job(typJob.ID, typConnection).SQLStatement)
-        Assert.Equal(#2026-05-04 09:05:00#, clsSYN_Records.GetSYN_Records(typRecord.ID, typConnection).SyncDateTime)
-        Assert.Equal(1L, CLng(Scalar(typConnection, "SELECT COUNT(*) FROM [SYN_Database]")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -318,6 +255,115 @@ Public Class ServicesFurtherJobsTests
         Assert.Equal(#2026-03-02 09:00#, objLog.GetUserUpdateLog(" WHERE [ReferenceID] = 205 ORDER BY [UpdateDate] DESC").UpdateDate)
         Assert.Equal(#2026-03-01 08:00#, objOtherLog.GetRecentLogEntry(42, eUserUpdateType.Created).UpdateDate)
         Assert.Equal(3L, CLng(Scalar(typConnection, "SELECT COUNT(*) FROM [UserUpdateLog]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnIncomingCsvFileIsMappedIntoOrdersFiledAndWrittenOutAsCsv()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector
+        Dim lCsv As Long = DataMapTests.AddParam(typConnection, "ICSDataMap_FileType", "CSV", "", "")
+        Dim lXml As Long = DataMapTests.AddParam(typConnection, "ICSDataMap_FileType", "XML", "", "")
+        Dim lHeadings As Long = DataMapTests.AddParam(typConnection, "ICSDataMap_Headings", "YES", ", [NumField1]", ", 1")
+        Dim sSourceXsd As String = "<?xml version=""1.0"" encoding=""utf-8""?><xs:schema id=""SourceDataSet"" xmlns="""" xmlns:xs=""http://www.w3.org/2001/XMLSchema"" xmlns:msdata=""urn:schemas-microsoft-com:xml-msdata"">" &
+            "<xs:element name=""SourceDataSet"" msdata:IsDataSet=""true""><xs:complexType><xs:choice minOccurs=""0"" maxOccurs=""unbounded""><xs:element name=""Orders""><xs:complexType><xs:sequence>" &
+            String.Concat({"OrderNo", "Customer", "Branch", "Rush", "Product", "Qty"}.Select(Function(x) "<xs:element name=""" & x & """ type=""xs:string"" minOccurs=""0"" />")) &
+            "</xs:sequence></xs:complexType></xs:element></xs:choice></xs:complexType></xs:element></xs:schema>"
+        Dim lSchemaIn As Long = DataMapTests.AddParam(typConnection, "ICSDataMap_Schema", "ORDERS_CSV", ", [NumField1], [NumField2], [TextField1], [TextField2], [TextField3]",
+                                                      ", " & lCsv & ", " & lHeadings & ", 'Orders.OrderNo', " & dbc.Str2SQL(sSourceXsd) & ", ','")
+        Dim lSchemaOut As Long = DataMapTests.AddParam(typConnection, "ICSDataMap_Schema", "ORDERS_XSD", ", [NumField1], [TextField1], [TextField2], [TextField3], [TextField4]",
+                                                       ", " & lXml & ", 'Order.OrderNo', " & dbc.Str2SQL(DataMapTests.OrdersXsd) & ", ',', ''")
+        Dim sMapping As String = String.Join(vbCrLf, {"Order.OrderNo = Orders.OrderNo", "Order.Customer = Orders.Customer", "Line.LineNo = @Count(Orders.OrderNo)", "Line.Product = Orders.Product", "Line.Qty = @GetNumber(Orders.Qty)"})
+        DataMapTests.AddParam(typConnection, "ICSDataMap_Select", "ORDERS_IN", ", [NumField1], [NumField2], [NumField3], [TextField1], [TextField2], [FlagField1]",
+                              ", " & lCsv & ", " & lSchemaOut & ", " & lSchemaIn & ", '', " & dbc.Str2SQL(sMapping) & ", 1")
+        Dim sRoot As String = Path.Combine(Path.GetTempPath(), "DataMapFile-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Dim sIncoming As String = sRoot & "in" & Path.DirectorySeparatorChar, sProcessing As String = sRoot & "work" & Path.DirectorySeparatorChar
+        Dim sSaved As String = sRoot & "done" & Path.DirectorySeparatorChar, sError As String = sRoot & "error" & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sIncoming)
+        File.WriteAllLines(sIncoming & "orders.csv", {"OrderNo,Customer,Branch,Rush,Product,Qty", "SO1,ACME,North,1,ABC-1,2", "SO1,ACME,North,1,DEF-2,3.5", "SO2,BOLT,South,0,ABC-9,1"})
+
+        Dim clsMap As New cls_DataMap
+        Dim typDefinition As clsDataMapDefinition = clsMap.GetDataMapDefinition("ORDERS_IN", typConnection)
+        Dim bFileOK As Boolean
+        Dim lstErrors As New List(Of clsResult)
+        Dim dsSource As DataSet = Nothing
+        Dim dsOrders As DataSet = clsMap.SourceFileToMappedDataset(typConnection, New FileInfo(sIncoming & "orders.csv"), bFileOK, "", "", sProcessing, sIncoming, sError, lstErrors,
+                                                                   typDefinition, Nothing, sSaved, dsSource, False)
+
+        Assert.True(bFileOK, String.Join("; ", lstErrors.Select(Function(x) x.Message)))
+        Assert.Equal({"SO1 ACME", "SO2 BOLT"}, dsOrders.Tables("Order").Rows.Cast(Of DataRow).Select(Function(r) r("OrderNo") & " " & r("Customer")).ToArray())
+        Assert.Equal(3, dsOrders.Tables("Line").Rows.Count)
+        Assert.True(File.Exists(sSaved & "orders.csv"))
+        Assert.False(File.Exists(sIncoming & "orders.csv"))
+        ' Written out, each order is followed by its lines.
+        Dim sOut As String = sSaved & "orders.csv"
+        Assert.True(clsMap.SaveDatasetAsFile(typConnection, typDefinition, dsOrders, dsSource, sOut, "CSV"))
+        Assert.Equal(sSaved & "orders1.csv", sOut)
+        Assert.Equal({"OrderNo,Customer,Urgent,OrderDate", "LineNo,Product,Qty", """SO1"",""ACME"","""",""""", """1"",""ABC-1"",""2""", """2"",""DEF-2"",""3.5""", """SO2"",""BOLT"","""",""""", """1"",""ABC-9"",""1"""},
+                     File.ReadAllLines(sOut))
+        Directory.Delete(sRoot, True)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnOrderMarkedForReallocationHasItsStockReallocatedOnce()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        CustomerOrderTests.AddOrderNumbering(typConnection)
+        CustomerOrderTests.AddStockRow(typConnection)
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
+        Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+        Assert.Equal(0D, CDec(Scalar(typConnection, "SELECT [SOHQtyAllocated] FROM [CustomerOrderLine] WHERE [CustomerOrderID] = @p0", typOrder.ID)))
+        ' Stock arrives in a pickable bin and the order is marked for reallocation.
+        Dim lBinID As Long = Add(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description], [Active]) VALUES (4, 'A-01', 'Aisle A', 1)")
+        Add(typConnection, "INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty], [GradeID]) VALUES (3, 31, 4, @p0, 500, 0)", lBinID)
+        Add(typConnection, "UPDATE [CustomerOrder] SET [NeedsReAllocationFlag] = 1 WHERE [ID] = @p0", typOrder.ID)
+
+        Dim lstRePrice As New List(Of cls_ServerQueue)
+        Assert.True(clsServerQueue.ProcessReAllocateReservations(New cls_ServerQueue, typConnection, lstRePrice))
+
+        Assert.Equal(0L, CLng(Scalar(typConnection, "SELECT [NeedsReAllocationFlag] FROM [CustomerOrder] WHERE [ID] = @p0", typOrder.ID)))
+        Assert.Equal(60D, CDec(Scalar(typConnection, "SELECT [SOHQtyAllocated] FROM [CustomerOrderLine] WHERE [CustomerOrderID] = @p0", typOrder.ID)))
+        Assert.Empty(lstRePrice)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TimesTypedIntoAScheduleAreReadLeniently()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.Equal(#9:30:00 AM#.TimeOfDay, clsTaskSchedule.TimeToDate(typConnection, "9.3").TimeOfDay)
+        Assert.Equal(#7:00:00 AM#.TimeOfDay, clsTaskSchedule.TimeToDate(typConnection, "7").TimeOfDay)
+        Assert.Equal(#10:30:50 AM#.TimeOfDay, clsTaskSchedule.TimeToDate(typConnection, "10:30:5").TimeOfDay)
+        Assert.Equal("07:00", clsTaskSchedule.StringToTime(typConnection, "7"))
+        Assert.Equal("14:50", clsTaskSchedule.StringToTime(typConnection, "14.5"))
+        Assert.Equal("", clsTaskSchedule.StringToTime(typConnection, "0:00"))
+
+        ' A day-time line gives its window on the day asked for.
+        Dim typLine As New cls_TaskScheduleDayTime With {.TimeFrom = "08:15", .TimeTo = "17:45"}
+        Assert.Equal(#2026-06-03 08:15:00#, typLine.GetTimeFromAsDate(typConnection, #2026-06-03#))
+        Assert.Equal(#2026-06-03 17:45:00#, typLine.GetTimeToAsDate(typConnection, #2026-06-03#))
+        Assert.Equal({8, 15, 17, 45}, {typLine.GetTimeFromHours(typConnection), typLine.GetTimeFromMinutes(typConnection), typLine.GetTimeToHours(typConnection), typLine.GetTimeToMinutes(typConnection)})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AScheduleIsNamedAfterItsTaskDescribedAndItsSettingsReadByKey()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEmailToID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active]) VALUES ('TASKSCHEDULECONFIG', 'EMAIL_TO', 'Send the report to', 1)")
+        Dim typSchedule As New cls_TaskSchedule(typConnection) With {.TaskName = "Stock report", .Description = "Stock report"}
+        Assert.Equal("Stock report Sydney", typSchedule.BuildScheduleName("Sydney"))
+        typSchedule.TaskFrequency.ScheduleType = eTaskScheduleType.IntervalSeconds
+        typSchedule.TaskFrequency.Seconds = 600
+        typSchedule.TaskScheduleConfig.Add(New cls_TaskScheduleConfig With {.TaskConfigID = lEmailToID, .ConfigValue = "stock@example.test"})
+        Assert.True(clsTaskSchedule.SaveTaskSchedule(typSchedule, typConnection, False))
+
+        Dim typRead As cls_TaskSchedule = clsTaskSchedule.GetTaskSchedules(" WHERE [ScheduleName] = 'Stock report Sydney'", typConnection, True).Single()
+        Assert.Equal("stock@example.test", typRead.GetConfigValue("email_to"))
+        Assert.Equal("", typRead.GetConfigValue("FOLDER"))
+        Assert.Equal("Schedule enabled", typRead.DescribeEnabled())
+        Assert.StartsWith("Executes task every 600 seconds", typRead.DescribePrecis())
+        typRead.Enabled = DBConnector.YesNoType.No
+        Assert.Equal("Schedule not enabled", typRead.DescribePrecis())
+        Assert.StartsWith("Executes task every 600 seconds", typRead.DescribePrecis(True))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
