@@ -386,7 +386,7 @@ CREATE TABLE [SQL_Statements] (
     [IsModified] INT NOT NULL DEFAULT 0,
     [PreventInstantSearch] INT NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL,
-    [Title] NVARCHAR(255) NULL
+    [Title] NVARCHAR(255) NULL DEFAULT ''
 )
 GO
 CREATE TABLE [GridInfo] (
