@@ -4,7 +4,7 @@ Imports DBConnector
 Public Class FleetJobsTests
 
     ''' <summary>A tyre type (proposed 100000 km new, 80000 km a retread) made by a TYRE_MANUFACTURER, and a tyre of it; returns the tyre.</summary>
-    Private Shared Function SaveTyre(typConnection As clsConnectionVars, ByRef typType As cls_TMS_TyreType) As cls_TMS_Tyre
+    Friend Shared Function SaveTyre(typConnection As clsConnectionVars, ByRef typType As cls_TMS_TyreType) As cls_TMS_Tyre
         Dim lMakerID As Long = TestDatabase.AddParam(typConnection, "TYRE_MANUFACTURER", "BRIDGE", 0)
         typType = New cls_TMS_TyreType With {.Code = "295-80", .Description = "295/80 R22.5 drive", .ManufacturerID = lMakerID, .TyreSize = "295/80", .Ply = 16, .TreadDepthNew = 22, .ProposedCaseKMs = 300000, .ProposedNewKMs = 100000, .ProposedRetreadKMs = 80000}
         Assert.True(clsTyreType.InsertTMS_TyreType(typType, typConnection))

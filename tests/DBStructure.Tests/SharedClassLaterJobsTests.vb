@@ -370,4 +370,185 @@ Public Class SharedClassLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AFittedTyresInspectionIsSavedWithTheKilometresItHasRun()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typType As cls_TMS_TyreType = Nothing
+        Dim typTyre As cls_TMS_Tyre = FleetJobsTests.SaveTyre(typConnection, typType)
+        Dim lTruckID As Long = Add(typConnection, "INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T001', 'ABC123')")
+        Assert.True(clsTyreMovement.InsertTMS_TyreMovement(New cls_TMS_TyreMovement With {.TyreID = typTyre.ID, .FleetID = lTruckID, .DateIn = #3/2/2026 08:00#, .ActualOdomStart = 120000, .IndicatedOdomStart = 120000,
+                                                                                          .TreadDepthStart = 22, .TreadDepthCurrent = 22, .CurrentPosition = 3}, typConnection))
+
+        ' Inspected on the truck at 123500 km with 20 mm of tread left.
+        Dim typMovement As cls_TMS_TyreMovement = clsTyreMovement.GetTMS_TyreMovement(typTyre.ID, lTruckID, typConnection)
+        typMovement.ActualOdomLast = 123500
+        typMovement.IndicatedOdomLast = 123500
+        typMovement.TreadDepthCurrent = 20
+        Assert.True(clsTyreMovement.UpdateMovements({typMovement}, True, typConnection))
+
+        Assert.Equal(20, clsTyreMovement.GetTMS_TyreMovement(typMovement.ID, typConnection).TreadDepthCurrent)
+        Dim typRead As cls_TMS_Tyre = clsTyre.GetTMS_Tyre(typTyre.ID, typConnection)
+        Assert.Equal("20 3500 3", typRead.CurrentTreadDepth & " " & typRead.CurrentMovement & " " & typRead.CurrentPosition)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [TMS_OdometerReading] WHERE [FleetID] = @p0", New Hashtable From {{"@p0", lTruckID}}).Rows.Count)
+        Assert.True(clsTyreMovement.UpdateMovements({}, True, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADowntimeRecordIsCorrectedAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsDowntime.InsertFML_Downtime(New cls_FML_Downtime With {.WorkCentreID = 4, .ShiftID = 2, .ShiftStartTime = #3/2/2027 6:00:00 AM#, .StartTime = #3/2/2027 9:15:00 AM#,
+                                                                           .EndTime = #3/2/2027 9:45:00 AM#, .DurationMinutes = 30, .Reason = "Pump blocked"}, typConnection))
+        Dim typStop As cls_FML_Downtime = clsDowntime.GetFML_Downtime(typConnection.dbcConnector.Identity, typConnection)
+        typStop.EndTime = #3/2/2027 10:05:00 AM#
+        typStop.DurationMinutes = 50
+        Assert.True(clsDowntime.UpdateFML_Downtime(typStop, typConnection))
+        Dim typRead As cls_FML_Downtime = clsDowntime.GetFML_Downtime(typStop.ID, typConnection)
+        Assert.Equal(50L, typRead.DurationMinutes)
+        Assert.Equal(#3/2/2027 10:05:00 AM#, typRead.EndTime)
+
+        Assert.True(clsDowntime.DeleteFML_Downtime(typRead, typConnection))
+        Assert.Equal(0L, clsDowntime.GetFML_Downtime(typStop.ID, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnUnNumberIsCorrectedAndLookedUpWithItsClass()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFlammableID As Long = TestDatabase.AddParam(typConnection, "DG_CLASS", "3", 0)
+        Assert.True(clsDangerousGoodsUNID.InsertDG_UNIDInfo(New cls_DG_UNIDInfo With {.ID = 1203, .UNIDText = clsDangerousGoodsUNID.MakeUNID(1203), .DGClassID = 2, .DGClassText = "2", .DGProperShippingDescription = "Petrol"}, typConnection))
+        Dim typUNID As cls_DG_UNIDInfo = clsDangerousGoodsUNID.GetDG_UNIDInfo(1203, typConnection)
+        typUNID.DGClassID = CInt(lFlammableID)
+        typUNID.DGClassText = "3"
+        typUNID.DGProperShippingDescription = "Motor spirit"
+        Assert.True(clsDangerousGoodsUNID.UpdateDG_UNIDInfo(typUNID, typConnection))
+
+        ' The consignment's line looks it up by its number and takes its class.
+        Dim lID As Long, sCode As String = "UN 1203", sDescription As String = "", sClass As String = "", lClassID As Long
+        Assert.True(New clsDangerousGoodsUNID().GetFullClassDetails(lID, sCode, sDescription, "", "", AdvancedTextBox.eSearchField.Code, typConnection, sClass, lClassID))
+        Assert.Equal("1203 Motor spirit 3", lID & " " & sDescription & " " & sClass)
+        Assert.Equal(lFlammableID, lClassID)
+        Assert.False(New clsDangerousGoodsUNID().GetFullClassDetails(lID, "UN 9999", sDescription, "", "", AdvancedTextBox.eSearchField.Code, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ACycleCountCategoryChangedToThePrincipalsDefaultTakesItFromTheOther()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFirst As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .PrincipalID = 3, .MinCounts = 12, .IsDefault = 1}
+        Dim typSecond As New cls_WMS_CycleCountCategory With {.Code = "B", .Description = "Slow movers", .PrincipalID = 3, .MinCounts = 2}
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typFirst, typConnection))
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typSecond, typConnection))
+        Assert.True(clsCycleCountCategory.DoesPrincipalHaveDefault(3, typConnection))
+        Assert.False(clsCycleCountCategory.DoesPrincipalHaveDefault(4, typConnection))
+
+        Dim typChanged As cls_WMS_CycleCountCategory = clsCycleCountCategory.GetWMS_CycleCountCategory(typSecond.ID, typConnection)
+        typChanged.MinCounts = 4
+        typChanged.IsDefault = 1
+        Assert.True(clsCycleCountCategory.UpdateWMS_CycleCountCategory(typChanged, typConnection))
+        Assert.Equal("4 1", clsCycleCountCategory.GetWMS_CycleCountCategory(typSecond.ID, typConnection).MinCounts & " " & CInt(clsCycleCountCategory.GetWMS_CycleCountCategory(typSecond.ID, typConnection).IsDefault))
+        Assert.Equal(0, CInt(clsCycleCountCategory.GetWMS_CycleCountCategory(typFirst.ID, typConnection).IsDefault))
+        Assert.True(clsCycleCountCategory.DoesPrincipalHaveDefault(3, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADepartmentMovedUnderAnotherIsFoundThere()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each sCode In {"STORE", "GARDEN", "TOOLS"}
+            Assert.True(clsDepartment.InsertWMS_Department(New cls_WMS_Department With {.Code = sCode, .Description = sCode, .Active = DBConnector.YesNoType.Yes}, typConnection))
+        Next
+        Dim lGardenID As Long = clsDepartment.GetWMS_Department(" WHERE [Code] = 'GARDEN'", typConnection).ID
+        Dim typTools As cls_WMS_Department = clsDepartment.GetWMS_Department(" WHERE [Code] = 'TOOLS'", typConnection)
+        typTools.ParentDepartmentID = lGardenID
+        typTools.Description = "Garden tools"
+        Assert.True(clsDepartment.UpdateWMS_Department(typTools, typConnection))
+
+        Assert.Equal("Garden tools", clsDepartment.GetWMS_Department(typTools.ID, typConnection).Description)
+        Assert.Equal({"GARDEN", "TOOLS"}, clsDepartment.FindAllChildDepartments(lGardenID, typConnection).Select(Function(d) d.Code).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APrincipalsChargingDefaultIsChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEachID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "EACH", 0)
+        Dim lPalletID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PALLET", 0)
+        Assert.True(clsPrincipalDefault.InsertWMS_PrincipalDefault(New cls_PrincipalDefault With {.PrincipalID = 5, .WarehouseID = 1, .CustOrderChargingUOM = lEachID}, typConnection))
+
+        Dim typDefault As cls_PrincipalDefault = clsPrincipalDefault.GetWMS_PrincipalDefault(" WHERE [PrincipalID] = 5", typConnection)
+        typDefault.CustOrderChargingUOM = lPalletID
+        Assert.True(clsPrincipalDefault.UpdateWMS_PrincipalDefault(typDefault, typConnection))
+        Assert.Equal("PALLET", clsPrincipalDefault.GetPrincipalDefault(5, 1, 3, typConnection)._CO_ChargingUOMCode)
+        Assert.Equal(lPalletID, clsPrincipalDefault.GetPrincipalDefault(typDefault.ID, typConnection).CustOrderChargingUOM)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheInstalledModulesAreListedAsActiveOrNot()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "MODULES_INSTALLED", 0)
+        Dim lYesID As Long = TestDatabase.AddParam(typConnection, "YESNO", "YES", DBConnector.YesNoType.Yes)
+        Dim lNoID As Long = TestDatabase.AddParam(typConnection, "YESNO", "NO", DBConnector.YesNoType.No)
+        Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "icsTransport", .DefaultID = lYesID}, typConnection))
+        Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "icsCRM", .DefaultID = lNoID}, typConnection))
+
+        Dim hshModules As Hashtable = clsModulesInstalled.GetModuleNamesActive(typConnection)
+        Assert.Equal(2, hshModules.Count)
+        Assert.True(CBool(hshModules("icsTransport")))
+        Assert.False(CBool(hshModules("icsCRM")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReceiversOpeningHoursAreChangedFromTypedTimes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lMondayID As Long = TestDatabase.AddParam(typConnection, "DAYOFWEEK", "MON", 2)
+        Assert.True(clsOpenTimes.InsertOpenTimes(New cls_OpenTimes With {.Type = ReferenceType.SENDERRECEIVER, .SenderReceiverID = 15, .StartDayID = lMondayID, .EndDayID = lMondayID,
+                                                                         .StartTime = #8:00:00 AM#, .EndTime = #5:00:00 PM#, .Description = "Weekday"}, typConnection))
+
+        ' Typed as the grid takes them: "7.3" is half past seven, "18" six in the evening.
+        Dim typHours As cls_OpenTimes = clsOpenTimes.GetOpenTimes(" WHERE OT.[SenderReceiverID] = 15", typConnection)
+        typHours.StartTime = clsOpenTimes.TimeToDate(typConnection, "7.3")
+        typHours.EndTime = clsOpenTimes.TimeToDate(typConnection, "18")
+        Assert.True(clsOpenTimes.UpdateOpenTimes(typHours, typConnection))
+
+        Dim typRead As cls_OpenTimes = clsOpenTimes.GetOpenTimes(" WHERE OT.[ID] = " & typHours.ID, typConnection)
+        Assert.Equal("07:30 18:00 MON", typRead.StartTime.ToString("HH:mm") & " " & typRead.EndTime.ToString("HH:mm") & " " & typRead._StartDayCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnIntervalReadingIsCorrectedAndTheRecordSignedOffAndBothAreLogged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QC_INTERVAL", eUserUpdateReferenceType.FML_QC_IntervalHeader)
+        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QC_INTERVAL_LINE", eUserUpdateReferenceType.FML_QC_IntervalLine)
+        Dim typRecord As New cls_FML_QCIntervalRecord With {.WorkCentreID = 4, .ShiftID = 2, .BatchCardID = 9, .QuestionSetID = 3, .AnswerDate = #3/2/2027#,
+                                                           .IntervalStartTime = #3/2/2027 6:00:00 AM#, .IntervalMinutes = 30, .NumberOfIntervals = 16}
+        Assert.True(clsQCIntervalRecord.InsertFML_QCIntervalRecord(typRecord, typConnection))
+        Dim typLine As New cls_FML_QCIntervalRecordLine With {.FML_QCIntervalRecordID = typRecord.ID, .QuestionID = 7, .QuestionSetLineNo = 1}
+        For iInterval As Integer = 0 To cls_FML_QCIntervalRecordLine.kiNumberIntervalColumns - 1
+            typLine.atypInterval(iInterval) = New cls_FML_QCIntervalRecordLine.clsQCReading With {.Text = If(iInterval < 2, CStr(20 + iInterval), "")}
+        Next
+        Assert.True(clsQCIntervalRecordLine.InsertFML_QCIntervalRecordLine(typLine, typConnection))
+
+        ' The second reading is corrected, then a supervisor signs the record off.
+        Dim typRead As cls_FML_QCIntervalRecordLine = clsQCIntervalRecordLine.GetFML_QCIntervalRecordLine(typLine.ID, typConnection)
+        typRead.atypInterval(1).Text = "25"
+        typRead._abValueChanged(1) = True
+        Assert.True(clsQCIntervalRecordLine.UpdateFML_QCIntervalRecordLine(typRead, typConnection))
+        Dim typSigned As cls_FML_QCIntervalRecord = clsQCIntervalRecord.GetFML_QCIntervalRecord(typRecord.ID, typConnection)
+        typSigned.SupervisorSignID = 5
+        typSigned.SupervisorSignDate = #3/2/2027 2:00:00 PM#
+        Assert.True(clsQCIntervalRecord.UpdateFML_QCIntervalRecord(typSigned, typConnection))
+
+        Assert.Equal({"20", "25"}, {clsQCIntervalRecordLine.GetFML_QCIntervalRecordLine(typLine.ID, typConnection).atypInterval(0).Text, clsQCIntervalRecordLine.GetFML_QCIntervalRecordLine(typLine.ID, typConnection).atypInterval(1).Text})
+        Assert.Equal(5L, clsQCIntervalRecord.GetFML_QCIntervalRecord(typRecord.ID, typConnection).SupervisorSignID)
+        ' Created twice; the line saved, and its second reading; the record signed off by the supervisor.
+        Dim dtbLog As DataTable = typConnection.dbcConnector.GetDataTable("SELECT L.[ReferenceSubID], L.[UpdateUserID], P.[Code] FROM [UserUpdateLog] AS L INNER JOIN [Param] AS P ON P.[ID] = L.[UserUpdateTypeID] ORDER BY L.[ID]")
+        Assert.Equal({"0 CREATED", "0 CREATED", "0 SAVED", "2 SAVED", "0 SUPERVISOR"}, dtbLog.Rows.Cast(Of DataRow).Select(Function(r) r("ReferenceSubID") & " " & r("Code")).ToArray())
+        Assert.Equal(5L, CLng(dtbLog.Rows(4)("UpdateUserID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
