@@ -14,6 +14,7 @@ Public Class SmtpStandIn
     Private ReadOnly _thrServe As Thread
     Private ReadOnly _evtDone As New ManualResetEvent(False)
     Private ReadOnly _iTimeoutMs As Integer
+    Private ReadOnly _iPort As Integer
 
     ''' <summary>The sender given in MAIL FROM.</summary>
     Public Property MailFrom As String = ""
@@ -26,6 +27,7 @@ Public Class SmtpStandIn
         _iTimeoutMs = iTimeoutMs
         _tcpListener = New TcpListener(IPAddress.Loopback, 0)
         _tcpListener.Start()
+        _iPort = CType(_tcpListener.LocalEndpoint, IPEndPoint).Port
         _thrServe = New Thread(AddressOf Serve) With {.IsBackground = True}
         _thrServe.Start()
     End Sub
@@ -38,7 +40,7 @@ Public Class SmtpStandIn
 
     Public ReadOnly Property Port As Integer
         Get
-            Return CType(_tcpListener.LocalEndpoint, IPEndPoint).Port
+            Return _iPort
         End Get
     End Property
 
