@@ -489,4 +489,77 @@ Public Class FinanceLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PaymentScreensBankAccountIsFilledInWhenOnlyOneAccountIsActive()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
+        Dim txtBankAccount As New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = typConnection.chlHandler, .DetailsObject = New clsBankAccount}
+
+        clsBankAccount.AutoPopulateRecordIfOnlyOneRecord(txtBankAccount, typConnection)
+        Assert.Equal(typAccount.ID, txtBankAccount.ID)
+        Assert.Equal("OPS", txtBankAccount.Code)
+        ' With a second active account the user chooses.
+        BankingTests.AddBankAccount(typConnection, "CHQ")
+        Dim txtChoose As New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = typConnection.chlHandler, .DetailsObject = New clsBankAccount}
+        clsBankAccount.AutoPopulateRecordIfOnlyOneRecord(txtChoose, typConnection)
+        Assert.Equal(0L, txtChoose.ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TaxCodeOfTheBASIsTheThaiOneOnlyWithTheThaiModule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Try
+            Assert.False(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.THAILAND, typConnection, True))
+            Assert.Equal("BAS_GST", clsTax.GetBASTaxCode(typConnection))
+            AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAILAND", ICS_Enums.enumICSModules.THAILAND, 1)
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.THAILAND, typConnection, True))
+            Assert.Equal("VAT", clsTax.GetBASTaxCode(typConnection))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearModules()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UpdatedSupplierInvoiceEntersItsVATInTheThaiTaxDetailWithTheThaiTaxModule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        Try
+            ' The parameters in the order PayablesTests adds them.
+            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+            Dim lYearID As Long
+            Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
+            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
+            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            Dim lVATID As Long = AddParam(typConnection, "TAX", "VAT7", 7)
+            AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAITAX", ICS_Enums.enumICSModules.Thai_Tax, 1)
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Thai_Tax, typConnection, True))
+            Dim lCreditorID As Long = AddRow(typConnection, "Creditor", "[Code], [Name], [ABN], [IsMerchant], [CurrentBalance]", "C001", "Siam Traders", "0105551234567", 0, 0)
+            Dim typInvoice As New cls_FMS_CreditorInvoice With {.CreditorID = lCreditorID, .InvoiceRef = "TI-55", .InvoiceDate = #3/5/2026#, .DueDate = #4/4/2026#,
+                .GrossAmount = 107, .TaxAmount = 7, .NettAmount = 107, .ExchangeRate = 1, .BasCategoryID = lVATID, ._AutoInvoiceNo = True}
+            typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .Description = "Stock", .Amount = 100},
+                                               New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 23, .Description = "VAT", .Amount = 7},
+                                               New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 22, .Description = "Trade creditors", .Amount = -107}}
+            Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+
+            Assert.True(New clsCreditorInvoiceUpdate(typConnection).UpdateInvoice(Nothing, typInvoice.ID, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typTax As cls_ThaiTax_Detail = clsThaiTax_Detail.GetThaiTax_Detail(" WHERE [DocTypeID] = " & lInvoiceDocTypeID & " AND [DocID] = " & typInvoice.ID, typConnection)
+            Assert.Equal(lVATID, typTax.TaxCodeID)
+            Assert.Equal(lPeriodID, typTax.GLPeriodID)
+            Assert.Equal(-107.0, typTax.GrossAmount)
+            Assert.Equal(-7.0, typTax.TaxAmount)
+            Assert.Equal(-100.0, typTax.NetAmount)
+            Assert.Equal(7.0, typTax.Percentage)
+            Assert.Equal("C001", typTax.RefCode)
+            Assert.Equal("0105551234567", typTax.TaxIDCode)
+            Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_Detail]").Rows)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearModules()
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
 End Class
