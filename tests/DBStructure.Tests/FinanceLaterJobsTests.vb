@@ -562,4 +562,29 @@ Public Class FinanceLaterJobsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub EveryDebtorsAgedBalanceIsListedWithItsNumberAndName()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFebruaryID As Long = AddRow(typConnection, "FMS_GL_Calendar", "[YearID], [GLPeriod], [PeriodStartDate], [PeriodEndDate]", 1, "202602", #2/1/2026#, #2/28/2026#)
+        Dim lMarchID As Long = AddRow(typConnection, "FMS_GL_Calendar", "[YearID], [GLPeriod], [PeriodStartDate], [PeriodEndDate]", 1, "202603", #3/1/2026#, #3/31/2026#)
+        Dim lAcmeID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName]", "D001", "Acme Stores")
+        Dim lBoltID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName]", "D002", "Bolt Traders")
+        Const sColumns As String = "[DebtorID], [DocumentTypeID], [DocumentReferenceID], [GLPeriodID], [TransactionAmount]"
+        AddRow(typConnection, "FMS_DebtorTransaction", sColumns, lAcmeID, 1, 1, lFebruaryID, 200)
+        AddRow(typConnection, "FMS_DebtorTransaction", sColumns, lAcmeID, 1, 2, lMarchID, 50)
+        AddRow(typConnection, "FMS_DebtorTransaction", sColumns, lBoltID, 1, 3, lMarchID, 80)
+
+        Dim dtaAgeings As DataTable = clsDebtorTransaction.GetAgeingsFull("202603", False, typConnection).Tables(0)
+        Dim rowAcme As DataRow = dtaAgeings.Select("[DebtorID] = " & lAcmeID).Single()
+        Assert.Equal("Acme Stores", CStr(rowAcme("DebtorName")))
+        Assert.Equal(250D, CDec(rowAcme("Balance")))
+        Assert.Equal(50D, CDec(rowAcme("Current")))
+        Assert.Equal(200D, CDec(rowAcme("30Days")))
+        Assert.Equal(80D, CDec(dtaAgeings.Select("[DebtorID] = " & lBoltID).Single()("Current")))
+        ' In February only Acme owed anything; no period gives no listing.
+        Assert.Equal("D001", CStr(Assert.Single(clsDebtorTransaction.GetAgeingsFull("202602", False, typConnection).Tables(0).Rows)("DebtorNo")))
+        Assert.Null(clsDebtorTransaction.GetAgeingsFull(" ", False, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
