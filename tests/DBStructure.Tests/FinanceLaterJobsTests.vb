@@ -587,4 +587,39 @@ Public Class FinanceLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ActiveGLLocationsAndCostCentresAreListedForAChoice()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        LedgerTests.AddLocation(typConnection, "MEL")
+        Dim lClosedID As Long = LedgerTests.AddLocation(typConnection, "SYD")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_GL_Location] SET [Active] = 0 WHERE [ID] = @ID", New Hashtable From {{"@ID", lClosedID}}))
+        AddRow(typConnection, "FMS_GL_CostCentre", "[Code], [Description], [Active]", "ADM", "Administration", 1)
+        AddRow(typConnection, "FMS_GL_CostCentre", "[Code], [Description], [Active]", "OLD", "Old branch", 0)
+
+        Dim dtaLocations As DataTable = clsGL_Location.GetFMS_GL_Location_Dataset(" WHERE [Active] = 1", typConnection).Tables(0)
+        Assert.Equal("MEL", CStr(Assert.Single(dtaLocations.Rows)("Code")))
+        Dim dtaCostCentres As DataTable = clsGLCostCentre.GetFMS_GL_CostCentre_Dataset(" WHERE [Active] = 1", typConnection).Tables(0)
+        Assert.Equal("Administration", CStr(Assert.Single(dtaCostCentres.Rows)("Description")))
+        Assert.Equal(2, clsGLCostCentre.GetFMS_GL_CostCentre_Dataset("", typConnection).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptsAllocationToADocumentIsReadBackByItsID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ID = 9}
+        typReceipt.SubLines.Add(New cls_FMS_CashReceiptSubLine With {.DocumentRefID = 501, .DocumentType = CType(3, eReceiptSubLineDoctype), .InvoiceID = 41, .Amount = 60, .DiscountAmount = 2, .Notes = "Paid in full"})
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceiptSubLine.GetSQL_SaveCashReceiptSubLines(typReceipt, False, typConnection)))
+        Dim lSubLineID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_CashReceiptSubLine]").Rows(0)(0))
+
+        Dim typRead As cls_FMS_CashReceiptSubLine = clsCashReceiptSubLine.GetFMS_CashReceiptSubLine(lSubLineID, typConnection)
+        Assert.Equal(9L, typRead.CashReceiptsHeaderID)
+        Assert.Equal(501L, typRead.DocumentRefID)
+        Assert.Equal(41L, typRead.InvoiceID)
+        Assert.Equal(60D, typRead.Amount)
+        Assert.Equal(2D, typRead.DiscountAmount)
+        Assert.Equal(0L, clsCashReceiptSubLine.GetFMS_CashReceiptSubLine(lSubLineID + 1, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
