@@ -489,4 +489,137 @@ Public Class FinanceLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PaymentScreensBankAccountIsFilledInWhenOnlyOneAccountIsActive()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
+        Dim txtBankAccount As New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = typConnection.chlHandler, .DetailsObject = New clsBankAccount}
+
+        clsBankAccount.AutoPopulateRecordIfOnlyOneRecord(txtBankAccount, typConnection)
+        Assert.Equal(typAccount.ID, txtBankAccount.ID)
+        Assert.Equal("OPS", txtBankAccount.Code)
+        ' With a second active account the user chooses.
+        BankingTests.AddBankAccount(typConnection, "CHQ")
+        Dim txtChoose As New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = typConnection.chlHandler, .DetailsObject = New clsBankAccount}
+        clsBankAccount.AutoPopulateRecordIfOnlyOneRecord(txtChoose, typConnection)
+        Assert.Equal(0L, txtChoose.ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TaxCodeOfTheBASIsTheThaiOneOnlyWithTheThaiModule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Try
+            Assert.False(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.THAILAND, typConnection, True))
+            Assert.Equal("BAS_GST", clsTax.GetBASTaxCode(typConnection))
+            AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAILAND", ICS_Enums.enumICSModules.THAILAND, 1)
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.THAILAND, typConnection, True))
+            Assert.Equal("VAT", clsTax.GetBASTaxCode(typConnection))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearModules()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UpdatedSupplierInvoiceEntersItsVATInTheThaiTaxDetailWithTheThaiTaxModule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        Try
+            ' The parameters in the order PayablesTests adds them.
+            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+            Dim lYearID As Long
+            Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
+            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
+            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            Dim lVATID As Long = AddParam(typConnection, "TAX", "VAT7", 7)
+            AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAITAX", ICS_Enums.enumICSModules.Thai_Tax, 1)
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Thai_Tax, typConnection, True))
+            Dim lCreditorID As Long = AddRow(typConnection, "Creditor", "[Code], [Name], [ABN], [IsMerchant], [CurrentBalance]", "C001", "Siam Traders", "0105551234567", 0, 0)
+            Dim typInvoice As New cls_FMS_CreditorInvoice With {.CreditorID = lCreditorID, .InvoiceRef = "TI-55", .InvoiceDate = #3/5/2026#, .DueDate = #4/4/2026#,
+                .GrossAmount = 107, .TaxAmount = 7, .NettAmount = 107, .ExchangeRate = 1, .BasCategoryID = lVATID, ._AutoInvoiceNo = True}
+            typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .Description = "Stock", .Amount = 100},
+                                               New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 23, .Description = "VAT", .Amount = 7},
+                                               New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 22, .Description = "Trade creditors", .Amount = -107}}
+            Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
+
+            Assert.True(New clsCreditorInvoiceUpdate(typConnection).UpdateInvoice(Nothing, typInvoice.ID, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typTax As cls_ThaiTax_Detail = clsThaiTax_Detail.GetThaiTax_Detail(" WHERE [DocTypeID] = " & lInvoiceDocTypeID & " AND [DocID] = " & typInvoice.ID, typConnection)
+            Assert.Equal(lVATID, typTax.TaxCodeID)
+            Assert.Equal(lPeriodID, typTax.GLPeriodID)
+            Assert.Equal(-107.0, typTax.GrossAmount)
+            Assert.Equal(-7.0, typTax.TaxAmount)
+            Assert.Equal(-100.0, typTax.NetAmount)
+            Assert.Equal(7.0, typTax.Percentage)
+            Assert.Equal("C001", typTax.RefCode)
+            Assert.Equal("0105551234567", typTax.TaxIDCode)
+            Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_Detail]").Rows)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearModules()
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EveryDebtorsAgedBalanceIsListedWithItsNumberAndName()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFebruaryID As Long = AddRow(typConnection, "FMS_GL_Calendar", "[YearID], [GLPeriod], [PeriodStartDate], [PeriodEndDate]", 1, "202602", #2/1/2026#, #2/28/2026#)
+        Dim lMarchID As Long = AddRow(typConnection, "FMS_GL_Calendar", "[YearID], [GLPeriod], [PeriodStartDate], [PeriodEndDate]", 1, "202603", #3/1/2026#, #3/31/2026#)
+        Dim lAcmeID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName]", "D001", "Acme Stores")
+        Dim lBoltID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName]", "D002", "Bolt Traders")
+        Const sColumns As String = "[DebtorID], [DocumentTypeID], [DocumentReferenceID], [GLPeriodID], [TransactionAmount]"
+        AddRow(typConnection, "FMS_DebtorTransaction", sColumns, lAcmeID, 1, 1, lFebruaryID, 200)
+        AddRow(typConnection, "FMS_DebtorTransaction", sColumns, lAcmeID, 1, 2, lMarchID, 50)
+        AddRow(typConnection, "FMS_DebtorTransaction", sColumns, lBoltID, 1, 3, lMarchID, 80)
+
+        Dim dtaAgeings As DataTable = clsDebtorTransaction.GetAgeingsFull("202603", False, typConnection).Tables(0)
+        Dim rowAcme As DataRow = dtaAgeings.Select("[DebtorID] = " & lAcmeID).Single()
+        Assert.Equal("Acme Stores", CStr(rowAcme("DebtorName")))
+        Assert.Equal(250D, CDec(rowAcme("Balance")))
+        Assert.Equal(50D, CDec(rowAcme("Current")))
+        Assert.Equal(200D, CDec(rowAcme("30Days")))
+        Assert.Equal(80D, CDec(dtaAgeings.Select("[DebtorID] = " & lBoltID).Single()("Current")))
+        ' In February only Acme owed anything; no period gives no listing.
+        Assert.Equal("D001", CStr(Assert.Single(clsDebtorTransaction.GetAgeingsFull("202602", False, typConnection).Tables(0).Rows)("DebtorNo")))
+        Assert.Null(clsDebtorTransaction.GetAgeingsFull(" ", False, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ActiveGLLocationsAndCostCentresAreListedForAChoice()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        LedgerTests.AddLocation(typConnection, "MEL")
+        Dim lClosedID As Long = LedgerTests.AddLocation(typConnection, "SYD")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_GL_Location] SET [Active] = 0 WHERE [ID] = @ID", New Hashtable From {{"@ID", lClosedID}}))
+        AddRow(typConnection, "FMS_GL_CostCentre", "[Code], [Description], [Active]", "ADM", "Administration", 1)
+        AddRow(typConnection, "FMS_GL_CostCentre", "[Code], [Description], [Active]", "OLD", "Old branch", 0)
+
+        Dim dtaLocations As DataTable = clsGL_Location.GetFMS_GL_Location_Dataset(" WHERE [Active] = 1", typConnection).Tables(0)
+        Assert.Equal("MEL", CStr(Assert.Single(dtaLocations.Rows)("Code")))
+        Dim dtaCostCentres As DataTable = clsGLCostCentre.GetFMS_GL_CostCentre_Dataset(" WHERE [Active] = 1", typConnection).Tables(0)
+        Assert.Equal("Administration", CStr(Assert.Single(dtaCostCentres.Rows)("Description")))
+        Assert.Equal(2, clsGLCostCentre.GetFMS_GL_CostCentre_Dataset("", typConnection).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptsAllocationToADocumentIsReadBackByItsID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ID = 9}
+        typReceipt.SubLines.Add(New cls_FMS_CashReceiptSubLine With {.DocumentRefID = 501, .DocumentType = CType(3, eReceiptSubLineDoctype), .InvoiceID = 41, .Amount = 60, .DiscountAmount = 2, .Notes = "Paid in full"})
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceiptSubLine.GetSQL_SaveCashReceiptSubLines(typReceipt, False, typConnection)))
+        Dim lSubLineID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_CashReceiptSubLine]").Rows(0)(0))
+
+        Dim typRead As cls_FMS_CashReceiptSubLine = clsCashReceiptSubLine.GetFMS_CashReceiptSubLine(lSubLineID, typConnection)
+        Assert.Equal(9L, typRead.CashReceiptsHeaderID)
+        Assert.Equal(501L, typRead.DocumentRefID)
+        Assert.Equal(41L, typRead.InvoiceID)
+        Assert.Equal(60D, typRead.Amount)
+        Assert.Equal(2D, typRead.DiscountAmount)
+        Assert.Equal(0L, clsCashReceiptSubLine.GetFMS_CashReceiptSubLine(lSubLineID + 1, typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
