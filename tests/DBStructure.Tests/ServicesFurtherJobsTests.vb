@@ -367,4 +367,47 @@ Public Class ServicesFurtherJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub GeneralTaskSettingsAreKeptAsATemplateAndOfferedBesideASchedulesOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEmailToID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active]) VALUES ('TASKSCHEDULECONFIG', 'EMAIL_TO', 'Send to', 1)")
+        Dim lFolderID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active]) VALUES ('TASKSCHEDULECONFIG', 'FOLDER', 'Folder', 1)")
+        Dim Template = Function(sValue As String) New List(Of cls_TaskScheduleConfig) From {New cls_TaskScheduleConfig With {.TaskConfigID = lEmailToID, .ConfigValue = sValue, .Template = DBConnector.YesNoType.Yes}}
+        Assert.True(clsTaskScheduleConfig.SaveTaskScheduleConfig(Template("ops@example.test"), 0, typConnection))
+        ' Saving the template again replaces it.
+        Assert.True(clsTaskScheduleConfig.SaveTaskScheduleConfig(Template("night@example.test"), 0, typConnection))
+        Assert.True(clsTaskScheduleConfig.SaveTaskScheduleConfig(New List(Of cls_TaskScheduleConfig) From {New cls_TaskScheduleConfig With {.TaskConfigID = lFolderID, .ConfigValue = "/data/out"}}, 5, typConnection))
+
+        Assert.Equal({"FOLDER=/data/out"}, clsTaskScheduleConfig.GetTaskScheduleConfig_Lines(5, typConnection).Select(Function(x) x._ConfigKey & "=" & x.ConfigValue).ToArray())
+        Dim lstLines As List(Of cls_TaskScheduleConfig) = clsTaskScheduleConfig.GetTaskScheduleConfig_Lines(5, typConnection, True)
+        Assert.Equal({"EMAIL_TO=night@example.test", "FOLDER=/data/out"}, lstLines.Select(Function(x) x._ConfigKey & "=" & x.ConfigValue).OrderBy(Function(x) x).ToArray())
+        Assert.Equal({"FOLDER"}, clsTaskScheduleConfig.GetTaskScheduleConfig_DataView(5, typConnection).Cast(Of DataRowView).Select(Function(r) r("ConfigKey").ToString).ToArray())
+        ' A value given for a key already listed replaces that line's value.
+        Assert.True(clsTaskScheduleConfig.MergeOrAdd(lstLines, New cls_TaskScheduleConfig With {._ConfigKey = "folder", .ConfigValue = "/data/in"}, typConnection))
+        Assert.Equal(2, lstLines.Count)
+        Dim typFolder As cls_TaskScheduleConfig = lstLines.Single(Function(x) x._ConfigKey = "FOLDER")
+        Assert.Equal("/data/in", typFolder.ConfigValue)
+        Assert.True(clsTaskScheduleConfig.UpdateTaskScheduleConfig(typFolder, typConnection))
+        Assert.Equal("/data/in", clsTaskScheduleConfig.GetTaskScheduleConfig(typFolder.ID, typConnection).ConfigValue)
+        Assert.True(clsTaskScheduleConfig.InsertTaskScheduleConfig(New cls_TaskScheduleConfig With {.TaskScheduleID = 6, .TaskConfigID = lFolderID, .ConfigValue = "/data/six"}, typConnection))
+        Assert.Equal("/data/six", clsTaskScheduleConfig.GetTaskScheduleConfig(" WHERE [TaskScheduleID] = 6", typConnection).ConfigValue)
+        Assert.Equal(3L, CLng(Scalar(typConnection, "SELECT COUNT(*) FROM [TaskScheduleConfig]")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASupportNoteIsReadyToInvoiceOnlyWhenLiveNotYetBilledAndDescribed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsSupport_Notes.Validate_MakeReadyInvoice("Printer repair", "", ICS_Enums.eSupportStatus.Completed, ICS_Enums.eSupportFinancialStatus.Priced, typConnection))
+        Assert.True(clsSupport_Notes.Validate_MakeReadyInvoice("", "New report", ICS_Enums.eSupportStatus.Scheduled, ICS_Enums.eSupportFinancialStatus.Entered, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' Each refusal tells the user why.
+        Assert.False(clsSupport_Notes.Validate_MakeReadyInvoice("Printer repair", "", ICS_Enums.eSupportStatus.OnHold, ICS_Enums.eSupportFinancialStatus.Priced, typConnection))
+        Assert.False(clsSupport_Notes.Validate_MakeReadyInvoice("Printer repair", "", ICS_Enums.eSupportStatus.Completed, ICS_Enums.eSupportFinancialStatus.Invoiced_Completed, typConnection))
+        Assert.False(clsSupport_Notes.Validate_MakeReadyInvoice("", "", ICS_Enums.eSupportStatus.Completed, ICS_Enums.eSupportFinancialStatus.Priced, typConnection))
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory()
+        Assert.Equal({"clsSupportNote_1", "clsSupportNote_2", "clsSupportNote_3"}, {"clsSupportNote_1", "clsSupportNote_2", "clsSupportNote_3"}.Where(Function(x) sHistory.Contains(x)).ToArray())
+    End Sub
+
 End Class
