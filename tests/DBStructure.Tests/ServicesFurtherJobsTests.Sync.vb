@@ -132,4 +132,45 @@ Partial Public Class ServicesFurtherJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SyncConfigsEditedAndAddedInTheirGridAreSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDebtors As New cls_SyncConfig With {.FullClassName = "DBStructure.cls_Debtor", .GUID = Guid.NewGuid(), .Active = True, .ChunkSizeGET = 10, .WarehouseId = 2}
+        Assert.True(clsSyncConfig.InsertSyncConfig(typDebtors, typConnection))
+        Dim dtGrid As DataTable = typConnection.dbcConnector.GetDataTable(clsSyncConfig.GetSQL_SyncConfigExtra(typConnection))
+        dtGrid.AcceptChanges()
+        dtGrid.Rows(0)("ChunkSizeGET") = 50
+        Dim drwNew As DataRow = dtGrid.NewRow()
+        For Each oPair In {({"ID", 0}), ({"ClassName", "DBStructure.cls_Product"}), ({"WarehouseId", 2}), ({"Active", 1}), ({"ChunkSizeGET", 20}), ({"ChunkSizePOST", 5}), ({"SyncInterval", 60}), ({"GUID", Guid.NewGuid().ToString()})}
+            drwNew(CStr(oPair(0))) = oPair(1)
+        Next
+        dtGrid.Rows.Add(drwNew)
+
+        Assert.True(clsSyncConfig.UpdateSyncConfigs(dtGrid, typConnection))
+
+        Assert.True(CLng(drwNew("ID")) > typDebtors.ID)
+        Dim lstConfigs As List(Of cls_SyncConfig) = clsSyncConfig.GetSyncConfigs(typConnection)
+        Assert.Equal({"DBStructure.cls_Debtor 50", "DBStructure.cls_Product 20"}, lstConfigs.Select(Function(x) x.FullClassName & " " & x.ChunkSizeGET).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASyncedDataWizardMenuItemTakesTheCodeOfItsReportWithItsFunction()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sOldName As String = "mnudatawizardreport3"
+        gEncryption.Encrypt(sOldName)
+        Dim gMenu As Guid = Guid.NewGuid()
+        Dim lMenuID As Long = Add(typConnection, "INSERT INTO [MenuStructure] ([MenuName], [Description], [Active], [MenuItemTypeEnum], [CustomDocumentID], [GUID]) VALUES (@p0, 'Stock on hand', 1, @p1, 12, @p2)",
+                                  sOldName, CInt(ICS_Enums.enumLANTAVIAMenuItemType.DataWizard), gMenu.ToString())
+        Add(typConnection, "INSERT INTO [Function] ([Code], [Description]) VALUES ('mnudatawizardreport3', 'Stock on hand')")
+
+        Assert.True(clsSyncConfig.PostProcessMenuStructure(typConnection, Nothing, New List(Of icsSync.cls_Sync.SyncResult) From {New icsSync.cls_Sync.SyncResult With {.GUID = gMenu}}))
+
+        Dim sNewName As String = Scalar(typConnection, "SELECT [MenuName] FROM [MenuStructure] WHERE [ID] = @p0", lMenuID).ToString()
+        gEncryption.Decrypt(sNewName)
+        Assert.Equal("mnudatawizardreport12", sNewName)
+        Assert.Equal("mnudatawizardreport12", Scalar(typConnection, "SELECT [Code] FROM [Function]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
