@@ -173,4 +173,36 @@ Partial Public Class ServicesFurtherJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AConfigsPostSyncStepRunsAtItsHostOnTheSyncedRecords()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lServerID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYNCCONFIG_PROCESS_HOST', 'SERVER', 'Server', @p0)", CInt(cls_SyncConfigProcess.SyncHost.Server))
+        Dim lPreID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYNCCONFIG_RUN_MODES', 'PRE', 'Before', @p0)", CInt(cls_SyncConfigProcess.SyncRunMode.PreSync))
+        Dim lPostID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYNCCONFIG_RUN_MODES', 'POST', 'After', @p0)", CInt(cls_SyncConfigProcess.SyncRunMode.PostSync))
+        Dim typConfig As New cls_SyncConfig With {.FullClassName = "DBStructure.cls_MenuStructure", .GUID = Guid.NewGuid(), .Active = True}
+        Assert.True(clsSyncConfig.InsertSyncConfig(typConfig, typConnection))
+        Assert.True(clsSyncConfigProcess.InsertSyncConfigProcess(New cls_SyncConfigProcess With {.SyncConfigId = typConfig.ID, .HostId = lServerID, .RunModeId = lPreID, .SequenceNo = 1,
+                                                                                                 .FullMethodName = "DBStructure.clsSyncConfig.PostProcessMenuStructure"}, typConnection))
+        ' The step is moved to after the sync.
+        Dim typStep As cls_SyncConfigProcess = clsSyncConfigProcess.GetSyncConfigProcess(" WHERE SyncConfigId = " & typConfig.ID, typConnection)
+        typStep.RunModeId = lPostID
+        Assert.True(clsSyncConfigProcess.UpdateSyncConfigProcess(typStep, typConnection))
+        typConfig.SyncConfigProcesses = clsSyncConfigProcess.GetSyncConfigProcess(typConfig, typConnection)
+        Assert.Equal(cls_SyncConfigProcess.SyncRunMode.PostSync, typConfig.SyncConfigProcesses.Single().RunMode)
+
+        Dim sName As String = "mnudatawizardreport3"
+        gEncryption.Encrypt(sName)
+        Dim gMenu As Guid = Guid.NewGuid()
+        Dim lMenuID As Long = Add(typConnection, "INSERT INTO [MenuStructure] ([MenuName], [MenuItemTypeEnum], [CustomDocumentID], [GUID]) VALUES (@p0, @p1, 12, @p2)", sName, CInt(ICS_Enums.enumLANTAVIAMenuItemType.DataWizard), gMenu.ToString())
+        Dim lstSynced As New List(Of icsSync.cls_Sync.SyncResult) From {New icsSync.cls_Sync.SyncResult With {.GUID = gMenu}}
+        ' Before the sync nothing runs; after it, the step renames the synced menu item.
+        Assert.True(clsSyncConfig.ExecuteSyncConfigProcess(typConnection, cls_SyncConfigProcess.SyncRunMode.PreSync, cls_SyncConfigProcess.SyncHost.Server, typConfig, Nothing, lstSynced))
+        Assert.Equal(sName, Scalar(typConnection, "SELECT [MenuName] FROM [MenuStructure] WHERE [ID] = @p0", lMenuID).ToString())
+        Assert.True(clsSyncConfig.ExecuteSyncConfigProcess(typConnection, cls_SyncConfigProcess.SyncRunMode.PostSync, cls_SyncConfigProcess.SyncHost.Server, typConfig, Nothing, lstSynced))
+        Dim sNewName As String = Scalar(typConnection, "SELECT [MenuName] FROM [MenuStructure] WHERE [ID] = @p0", lMenuID).ToString()
+        gEncryption.Decrypt(sNewName)
+        Assert.Equal("mnudatawizardreport12", sNewName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -410,4 +410,22 @@ Public Class ServicesFurtherJobsTests
         Assert.Equal({"clsSupportNote_1", "clsSupportNote_2", "clsSupportNote_3"}, {"clsSupportNote_1", "clsSupportNote_2", "clsSupportNote_3"}.Where(Function(x) sHistory.Contains(x)).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub AMailingTypeHasAnSmsOnlyWhileItHoldsAnActiveTemplate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "ORDER", EnumEmailAndExportType.CustomerOrder)
+        Assert.False(clsSMSTemplate.IsExist_SMSTemplate(EnumEmailAndExportType.CustomerOrder, typConnection))
+        Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Shipped", .TemplateForID = lTypeID, .Message = "Shipped"}, typConnection))
+        Dim typTemplate As cls_SMSTemplate = clsSMSTemplate.GetSMSTemplate(" WHERE [TemplateName] = 'Shipped'", typConnection)
+
+        Assert.True(clsSMSTemplate.IsExist_SMSTemplate(EnumEmailAndExportType.CustomerOrder, typConnection))
+        ' A name is taken only by another template.
+        Assert.True(clsSMSTemplate.IsExist_SMSTemplate("Shipped", typConnection))
+        Assert.False(clsSMSTemplate.IsExist_SMSTemplate("Shipped", typConnection, typTemplate.ID))
+        typTemplate.Active = DBConnector.YesNoType.No
+        Assert.True(clsSMSTemplate.UpdateSMSTemplate(typTemplate, typConnection))
+        Assert.False(clsSMSTemplate.IsExist_SMSTemplate(EnumEmailAndExportType.CustomerOrder, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
