@@ -132,4 +132,77 @@ Partial Public Class ServicesFurtherJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SyncConfigsEditedAndAddedInTheirGridAreSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDebtors As New cls_SyncConfig With {.FullClassName = "DBStructure.cls_Debtor", .GUID = Guid.NewGuid(), .Active = True, .ChunkSizeGET = 10, .WarehouseId = 2}
+        Assert.True(clsSyncConfig.InsertSyncConfig(typDebtors, typConnection))
+        Dim dtGrid As DataTable = typConnection.dbcConnector.GetDataTable(clsSyncConfig.GetSQL_SyncConfigExtra(typConnection))
+        dtGrid.AcceptChanges()
+        dtGrid.Rows(0)("ChunkSizeGET") = 50
+        Dim drwNew As DataRow = dtGrid.NewRow()
+        For Each oPair In {({"ID", 0}), ({"ClassName", "DBStructure.cls_Product"}), ({"WarehouseId", 2}), ({"Active", 1}), ({"ChunkSizeGET", 20}), ({"ChunkSizePOST", 5}), ({"SyncInterval", 60}), ({"GUID", Guid.NewGuid().ToString()})}
+            drwNew(CStr(oPair(0))) = oPair(1)
+        Next
+        dtGrid.Rows.Add(drwNew)
+
+        Assert.True(clsSyncConfig.UpdateSyncConfigs(dtGrid, typConnection))
+
+        Assert.True(CLng(drwNew("ID")) > typDebtors.ID)
+        Dim lstConfigs As List(Of cls_SyncConfig) = clsSyncConfig.GetSyncConfigs(typConnection)
+        Assert.Equal({"DBStructure.cls_Debtor 50", "DBStructure.cls_Product 20"}, lstConfigs.Select(Function(x) x.FullClassName & " " & x.ChunkSizeGET).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASyncedDataWizardMenuItemTakesTheCodeOfItsReportWithItsFunction()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sOldName As String = "mnudatawizardreport3"
+        gEncryption.Encrypt(sOldName)
+        Dim gMenu As Guid = Guid.NewGuid()
+        Dim lMenuID As Long = Add(typConnection, "INSERT INTO [MenuStructure] ([MenuName], [Description], [Active], [MenuItemTypeEnum], [CustomDocumentID], [GUID]) VALUES (@p0, 'Stock on hand', 1, @p1, 12, @p2)",
+                                  sOldName, CInt(ICS_Enums.enumLANTAVIAMenuItemType.DataWizard), gMenu.ToString())
+        Add(typConnection, "INSERT INTO [Function] ([Code], [Description]) VALUES ('mnudatawizardreport3', 'Stock on hand')")
+
+        Assert.True(clsSyncConfig.PostProcessMenuStructure(typConnection, Nothing, New List(Of icsSync.cls_Sync.SyncResult) From {New icsSync.cls_Sync.SyncResult With {.GUID = gMenu}}))
+
+        Dim sNewName As String = Scalar(typConnection, "SELECT [MenuName] FROM [MenuStructure] WHERE [ID] = @p0", lMenuID).ToString()
+        gEncryption.Decrypt(sNewName)
+        Assert.Equal("mnudatawizardreport12", sNewName)
+        Assert.Equal("mnudatawizardreport12", Scalar(typConnection, "SELECT [Code] FROM [Function]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AConfigsPostSyncStepRunsAtItsHostOnTheSyncedRecords()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lServerID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYNCCONFIG_PROCESS_HOST', 'SERVER', 'Server', @p0)", CInt(cls_SyncConfigProcess.SyncHost.Server))
+        Dim lPreID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYNCCONFIG_RUN_MODES', 'PRE', 'Before', @p0)", CInt(cls_SyncConfigProcess.SyncRunMode.PreSync))
+        Dim lPostID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SYNCCONFIG_RUN_MODES', 'POST', 'After', @p0)", CInt(cls_SyncConfigProcess.SyncRunMode.PostSync))
+        Dim typConfig As New cls_SyncConfig With {.FullClassName = "DBStructure.cls_MenuStructure", .GUID = Guid.NewGuid(), .Active = True}
+        Assert.True(clsSyncConfig.InsertSyncConfig(typConfig, typConnection))
+        Assert.True(clsSyncConfigProcess.InsertSyncConfigProcess(New cls_SyncConfigProcess With {.SyncConfigId = typConfig.ID, .HostId = lServerID, .RunModeId = lPreID, .SequenceNo = 1,
+                                                                                                 .FullMethodName = "DBStructure.clsSyncConfig.PostProcessMenuStructure"}, typConnection))
+        ' The step is moved to after the sync.
+        Dim typStep As cls_SyncConfigProcess = clsSyncConfigProcess.GetSyncConfigProcess(" WHERE SyncConfigId = " & typConfig.ID, typConnection)
+        typStep.RunModeId = lPostID
+        Assert.True(clsSyncConfigProcess.UpdateSyncConfigProcess(typStep, typConnection))
+        typConfig.SyncConfigProcesses = clsSyncConfigProcess.GetSyncConfigProcess(typConfig, typConnection)
+        Assert.Equal(cls_SyncConfigProcess.SyncRunMode.PostSync, typConfig.SyncConfigProcesses.Single().RunMode)
+
+        Dim sName As String = "mnudatawizardreport3"
+        gEncryption.Encrypt(sName)
+        Dim gMenu As Guid = Guid.NewGuid()
+        Dim lMenuID As Long = Add(typConnection, "INSERT INTO [MenuStructure] ([MenuName], [MenuItemTypeEnum], [CustomDocumentID], [GUID]) VALUES (@p0, @p1, 12, @p2)", sName, CInt(ICS_Enums.enumLANTAVIAMenuItemType.DataWizard), gMenu.ToString())
+        Dim lstSynced As New List(Of icsSync.cls_Sync.SyncResult) From {New icsSync.cls_Sync.SyncResult With {.GUID = gMenu}}
+        ' Before the sync nothing runs; after it, the step renames the synced menu item.
+        Assert.True(clsSyncConfig.ExecuteSyncConfigProcess(typConnection, cls_SyncConfigProcess.SyncRunMode.PreSync, cls_SyncConfigProcess.SyncHost.Server, typConfig, Nothing, lstSynced))
+        Assert.Equal(sName, Scalar(typConnection, "SELECT [MenuName] FROM [MenuStructure] WHERE [ID] = @p0", lMenuID).ToString())
+        Assert.True(clsSyncConfig.ExecuteSyncConfigProcess(typConnection, cls_SyncConfigProcess.SyncRunMode.PostSync, cls_SyncConfigProcess.SyncHost.Server, typConfig, Nothing, lstSynced))
+        Dim sNewName As String = Scalar(typConnection, "SELECT [MenuName] FROM [MenuStructure] WHERE [ID] = @p0", lMenuID).ToString()
+        gEncryption.Decrypt(sNewName)
+        Assert.Equal("mnudatawizardreport12", sNewName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
