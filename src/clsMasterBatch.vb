@@ -593,9 +593,9 @@ Public Class clsMasterBatch
                 bCanDelete = False
                 ' A product counts as made by group when either FlagField1 or FlagField3 of its
                 ' product group is 1.
-                isProductMadeByGroup = clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ReturnTypes.Code, typBC._ProductGroupID, ReturnTypes.FlagField1, False, False) = 1
+                isProductMadeByGroup = Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ReturnTypes.ID, typBC._ProductGroupID, ReturnTypes.FlagField1, False, False)) = 1
                 If isProductMadeByGroup = False Then
-                    isProductMadeByGroup = clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ReturnTypes.Code, typBC._ProductGroupID, ReturnTypes.FlagField3, False, False) = 1
+                    isProductMadeByGroup = Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ReturnTypes.ID, typBC._ProductGroupID, ReturnTypes.FlagField3, False, False)) = 1
                 End If
 
                 ' Confirmed and completed cards keep their quantity. Cancelled cards, and products

@@ -139,4 +139,79 @@ Partial Public Class ManufacturingLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub IssuedPickJobMovesItsPartsToWorkInProgressAndCountsThemOnTheJob()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
+        Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = FormulaTests.SeedProduct(typConnection, "FRAME"), lTube As Long = FormulaTests.SeedProduct(typConnection, "TUBE")
+        Dim lTubeUnitID As Long = CLng(dbc.GetDataSet("SELECT [ID] FROM [ProdAltUOM] WHERE [ProductID] = " & lTube).Tables(0).Rows(0)(0))
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        ' 100 tubes of lot T1 in bin A01 of a warehouse whose work in progress is bin WIP.
+        Dim lBins(1) As Long
+        For i As Integer = 0 To 1
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code]) VALUES (@Code)", New Hashtable From {{"@Code", {"A01", "WIP"}(i)}}))
+            lBins(i) = dbc.Identity
+        Next
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [WIPBinLocationID]) VALUES ('MAIN', 'Main', @WIP)", New Hashtable From {{"@WIP", lBins(1)}}))
+        Dim lWarehouseID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, @WH, 100)", New Hashtable From {{"@ProductID", lTube}, {"@WH", lWarehouseID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, @WH, 'T1', @BinID, 100)",
+                                New Hashtable From {{"@ProductID", lTube}, {"@WH", lWarehouseID}, {"@BinID", lBins(0)}}))
+        Dim lBatchBinID As Long = dbc.Identity
+        Dim typPick As New cls_MFG_PickJob With {.JobID = typJob.ID, ._JobNumber = typJob.JobNumber, .WarehouseID = lWarehouseID, .PickDate = #3/2/2027#, .PickQty = 10,
+                                              .StatusID = CLng(clsPickJobStatusVar.GetValue(eBatchPickJobStatus.Issued, typConnection))}
+        typPick.PickJobLines.Add(New cls_MFG_PickJobLine With {.LineNumber = "1", .ProductID = lTube, .ProductUOMID = lTubeUnitID, .Quantity = 40, .SOHQuantity = 40})
+        ' The screen's view of what the job still needs: 40 tubes.
+        Dim dtOutstanding As New DataTable
+        dtOutstanding.Columns.Add("ProductID", GetType(Long))
+        dtOutstanding.Columns.Add("Quantity", GetType(Decimal))
+        dtOutstanding.Rows.Add(lTube, 40D)
+        typPick._dtvOutstanding = dtOutstanding.DefaultView
+        typPick.PickJobLines(0).BatchBinLines.Add(New cls_MFG_PickJobBatchBin With {.ProductID = lTube, .SerialBatch = "T1", .BinLocationID = lBins(0), .ProdWHBatchBinID = lBatchBinID, .Quantity = 40, .SOHQuantity = 40})
+
+        Assert.True(New clsPickJob(typConnection).InsertMFG_PickJob(typPick, True, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' 40 tubes leave A01 for work in progress; the job counts its 10 frames picked and has no pick open.
+        Dim dtBins As DataTable = dbc.GetDataSet("SELECT [BinLocationID], [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ProductID] = " & lTube & " ORDER BY [BinLocationID]").Tables(0)
+        Assert.Equal({60D, 40D}, dtBins.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("SOHQty"))).ToArray)
+        Dim rowJob As DataRow = dbc.GetDataSet("SELECT [PickedQty], [ActivePickJobID] FROM [MFG_Job] WHERE [ID] = " & typJob.ID).Tables(0).Rows(0)
+        Assert.Equal({10D, 0D}, {CDec(rowJob("PickedQty")), CDec(rowJob("ActivePickJobID"))})
+        Dim dtUsed As DataTable = New clsMFGJobPartsUsed(typConnection).GetJobPartsUsed(typJob.ID).Tables(0)
+        Assert.Equal("T1", Assert.Single(dtUsed.Rows.Cast(Of DataRow)).Item("SerialBatch").ToString)
+        Assert.Equal(2L, CLng(dbc.GetDataSet("SELECT COUNT(*) FROM [WMS_StockTransaction] WHERE [ReferenceID] = " & typPick.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub MasterBatchWithWorkDoneIsRaisedByAnExtraCardAndNoted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD_SUB", "FML_BatchCard", "BatchNumber", "-")
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        ' 50 of the 200 card are made.
+        Dim lCardID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_BatchCard] WHERE [Quantity] = 200").Tables(0).Rows(0)(0))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WarehouseID], [WorkCentreID], [ShiftID], [CompletionDate], [EstimatedQty], [ActualQty], [UOMID], [ProductCost], [IsReversed], [ReverseCompletionID], [GradeID], [PackageNumberID], [PackageDetailImportID]) " &
+                                                       "VALUES (@CardID, @ProductID, 3, 0, 0, '2027-02-01T11:00:00', 50, 50, 0, 0, 0, 0, 0, 0, 0)",
+                                                       New Hashtable From {{"@CardID", lCardID}, {"@ProductID", typMaster.ProductID}}))
+
+        ' Read back with its cards, the master batch is raised to 400.
+        Dim typRead As cls_FML_MasterBatch = clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection, True)
+        Assert.True(typRead._ChildHasAnyCompletions)
+        typRead.Quantity = 400
+        Assert.True(clsMasterBatch.UpdateFML_MasterBatch(typRead, Nothing, typRead.ID, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' The cards are kept and a third covers the 100 more; the notes say why.
+        Dim dtCards As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ID], [Quantity] FROM [FML_BatchCard] WHERE [MasterBatchID] = " & typMaster.ID & " AND [StatusID] <> " & CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID))).Tables(0)
+        Assert.Equal(400D, dtCards.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("Quantity"))))
+        Assert.Contains(lCardID, dtCards.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("ID"))))
+        Dim typAgain As cls_FML_MasterBatch = clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection)
+        Assert.Equal(400.0, typAgain.Quantity)
+        Assert.EndsWith("Regenerated batch Quantity from 300 to 400", typAgain.Notes)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
