@@ -214,4 +214,32 @@ Partial Public Class ManufacturingLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BatchCardChangedMovesItsCommitmentAndIsLogged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty], [MFGCommittedQty]) VALUES (-1, @ProductID, 3, 500, 10)", New Hashtable From {{"@ProductID", lResin}}))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        ' 120 of resin in kilograms, its stock unit.
+        Dim lKG As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lResin).Tables(0).Rows(0)(0))
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .UOMID = lKG, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+
+        ' Read back in full, the card is raised to 250 of paint and 150 of resin.
+        Dim typEdit As cls_FML_BatchCard = clsBatchCard.GetFML_BatchCard(typCard.ID, typConnection, True)
+        typEdit.Quantity = 250
+        typEdit.BatchLines(0).StdQuantity = 150
+        Assert.True(clsBatchCard.UpdateFML_BatchCard(typEdit, Nothing, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(250.0, clsBatchCard.GetFML_BatchCard(typCard.ID, typConnection).Quantity)
+        ' The 120 committed before is given back and the 150 committed: 10 + 150.
+        Assert.Equal(160D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)(0)))
+        Dim dtHistory As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ActionType] FROM [FML_BatchCardHistory] WHERE [BatchCardID] = " & typCard.ID & " ORDER BY [ID]").Tables(0)
+        Assert.Equal({CInt(eBatchCardHistoryAction.Created), CInt(eBatchCardHistoryAction.Updated)}, dtHistory.Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -90,6 +90,8 @@ Public Class ManufacturingMoreJobsTests
         Assert.Equal(YesNoType.No, clsProcedure.GetFML_Procedure(typFirst.ID, typConnection).Active)
         Assert.True(clsProcedure.SetProcedureActiveFlag(typFirst.ID, typFormula.ID, 0, True, typConnection))
         Assert.True(clsProcedure.MakeProcedureDefault(typFirst.ID, typFormula.ID, typConnection))
+        ' The cache is process-wide, keyed by clause: another test's database may have filled it for the same formula ID.
+        clsProcedure.ClearProcedureCache(typConnection)
         Try
             Dim typDefault As cls_FML_Procedure = clsProcedure.GetFML_Procedure_Cached("WHERE FormulaID = " & typFormula.ID & " AND DefaultEntry = 1", typConnection, False)
             Assert.Equal(typFirst.ID, typDefault.ID)
