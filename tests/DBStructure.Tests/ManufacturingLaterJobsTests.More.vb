@@ -242,4 +242,32 @@ Partial Public Class ManufacturingLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub WastageIsAddedAndChangedAndTheCachedListFollowsOnceCleared()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
+        Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 5D)
+        ' The cache is process-wide and keyed by formula ID alone.
+        Assert.True(clsFML_Wastage.ClearWastageCache(typConnection))
+        Try
+            ' The solvent line takes 2% on its own.
+            Assert.True(clsFML_Wastage.InsertFML_Wastage(New cls_FML_Wastage With {.FormulaID = typFormula.ID, .FormulaLineID = typFormula.FormulaLines(2).ID, .FinishedProductID = lPaint, .ProductID = lSolvent, .Wastage = 2}, typConnection))
+            Assert.Equal(2, clsFML_Wastage.GetFML_WastageLinesForFormula_Cached(typFormula.ID, typConnection).Count)
+
+            ' The resin goes to 3%: the cached list keeps 5 until the cache is cleared.
+            Dim typResin As cls_FML_Wastage = clsFML_Wastage.GetFML_Wastage(typFormula.ID, lPaint, lResin, typConnection)
+            typResin.Wastage = 3
+            Assert.True(clsFML_Wastage.UpdateFML_Wastage(typResin, typConnection))
+            Dim dtvCached As DataView = clsFML_Wastage.GetFML_WastageLinesForFormula_Cached(typFormula.ID, typConnection)
+            Assert.Equal(5D, CDec(dtvCached.Cast(Of DataRowView).Single(Function(r) CLng(r("ProductID")) = lResin)("Wastage")))
+            Assert.True(clsFML_Wastage.ClearWastageCache(typConnection))
+            dtvCached = clsFML_Wastage.GetFML_WastageLinesForFormula_Cached(typFormula.ID, typConnection)
+            Assert.Equal(3D, CDec(dtvCached.Cast(Of DataRowView).Single(Function(r) CLng(r("ProductID")) = lResin)("Wastage")))
+            Assert.Equal(2D, clsFML_Wastage.GetFML_Wastage(typFormula.ID, lPaint, lSolvent, typConnection).Wastage)
+        Finally
+            clsFML_Wastage.ClearWastageCache(typConnection)
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
