@@ -99,4 +99,70 @@ Partial Public Class WarehouseLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductStyleEditedRenamesItsSizesAddsTheNewOneAndRetiresTheOneDropped()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lSizes() As Long = {TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "S", 0), TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "L", 0), TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "M", 0)}
+        Dim typStyle As New cls_Product With {.Code = "TEE", .LongDescription = "T-shirt", ._ProductStyleCodeFormat = "<<STYLE_CODE>>-<<SIZE_CODE>>", ._ProductStyleDescriptionFormat = "<<STYLE_DESCRIPTION>> <<SIZE_CODE>>"}
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSizes(0)})
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSizes(1)})
+        Assert.True(clsProductStyle.InsertProductStyle(typStyle, typConnection, False))
+        Dim typEdit As cls_Product = clsProductStyle.GetProductStyleProductDetails(typStyle.ID, typConnection)
+        Assert.Equal("TEE", typEdit.Code)
+        typEdit.LongDescription = "Tee shirt"
+        typEdit._ProductStyleCodeFormat = typStyle._ProductStyleCodeFormat
+        typEdit._ProductStyleDescriptionFormat = typStyle._ProductStyleDescriptionFormat
+        typEdit.ProductStyleLines = typStyle.ProductStyleLines
+        typEdit.ProductDescription = New cls_ProductDescription With {.FileContents = "Cotton"}
+        typEdit.ProductStyleLines(0).Active = DBConnector.YesNoType.No
+        typEdit.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSizes(2)})
+
+        Assert.True(clsProductStyle.UpdateProductStyle(typEdit, typConnection, False))
+
+        Assert.Equal("Tee shirt", clsProductStyle.GetProductStyle(typStyle.ID, typConnection).Description)
+        Assert.Equal(DBConnector.YesNoType.No, clsProduct.GetProduct(typConnection, typEdit.ProductStyleLines(0).ProductID).Active)
+        Assert.Equal("Tee shirt L", clsProduct.GetProduct(typConnection, typEdit.ProductStyleLines(1).ProductID).LongDescription)
+        Assert.Equal("Cotton", clsProductDescription.GetProductDescription(typEdit.ProductStyleLines(1).ProductID, typConnection).FileContents)
+        Dim typMedium As cls_Product = clsProduct.GetProduct(typConnection, typEdit.ProductStyleLines(2).ProductID)
+        Assert.Equal("TEE-M", typMedium.Code)
+        Assert.Equal(typStyle.ID, typMedium.ProductStyleID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABatchRenameIsHeldBackWhileTheBatchIsCountedOrAssignedAndWhileTheNewBatchHoldsStock()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPickingID As Long = TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", "PICKJOB", eCustOrdPhysicalStatus.PickJobGenerated)
+        Dim lProductID, lBinID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('CHEESE', 'Cheese')"))
+            lProductID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty], [InStockTake]) VALUES (2, @ProductID, 3, 'B1', 10, 1)", New Hashtable From {{"@ProductID", lProductID}}))
+            lBinID = .Identity
+        End With
+        Dim clsRename As New clsModifyTraceabilityFunction(typConnection) With {.ModifyType = clsModifyTraceabilityFunction.enumModifyType.BatchTraceability}
+        With clsRename.BatchChangeInfo
+            .ProductID = lProductID
+            .Traceability = New cls_ProductTraceability With {.BatchSerialRequired = True}
+            .typSerial.SerialBatch = "B1"
+            .typNewSerial.SerialBatch = "B2"
+        End With
+
+        Assert.True(clsRename.AnyRecordsInStocktake())
+        Assert.True(clsRename.CheckExistingStockForSerialisedProduct())
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [InStockTake] = 0"))
+        Assert.False(clsRename.AnyRecordsInStocktake())
+        Assert.False(clsRename.AnyRecordsInAssignedCustomerOrder())
+        clsRename.BatchChangeInfo.typNewSerial.SerialBatch = "B1"
+        Assert.False(clsRename.CheckExistingStockForSerialisedProduct())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [AssignedToID], [OperationalStatusID]) VALUES ('CO7', '00', 4, @StatusID)", New Hashtable From {{"@StatusID", lPickingID}}))
+            Assert.True(.ExecSQL("INSERT INTO [CustomerOrderBatchDetail] ([CustomerOrderID], [ProdWHBatchBinID]) VALUES (@OrderID, @BinID)", New Hashtable From {{"@OrderID", .Identity}, {"@BinID", lBinID}}))
+        End With
+        Assert.True(clsRename.AnyRecordsInAssignedCustomerOrder())
+        Assert.Contains("clsModifyTraceabilityFunction_7: CO7-00", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
