@@ -149,7 +149,7 @@ Public Class clsProductStyle
             sSQL &= " AND Code = " & typConnection.dbcConnector.Str2SQL("DESCRIPTION_FORMAT")
             sSQL &= " AND Description <> " & typConnection.dbcConnector.Str2SQL(typProduct._ProductStyleDescriptionFormat)
 
-            bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
+            If bOK Then bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             ' When bWithinTxn is true, the caller owns the transaction and must commit or roll
             ' back. This method then only reports through its return value.

@@ -165,4 +165,23 @@ Partial Public Class WarehouseLaterJobsTests
         Assert.Contains("clsModifyTraceabilityFunction_7: CO7-00", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductStyleEditWhoseSizeCannotBeSavedIsRolledBackAndReportedAsFailed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typStyle As New cls_Product With {.Code = "CAP", .LongDescription = "Cap", ._ProductStyleCodeFormat = "<<STYLE_CODE>>-<<SIZE_CODE>>", ._ProductStyleDescriptionFormat = "<<STYLE_DESCRIPTION>> <<SIZE_CODE>>"}
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "S", 0)})
+        Assert.True(clsProductStyle.InsertProductStyle(typStyle, typConnection, False))
+        Dim typEdit As cls_Product = clsProductStyle.GetProductStyleProductDetails(typStyle.ID, typConnection)
+        typEdit.LongDescription = "Sun cap"
+        typEdit._ProductStyleCodeFormat = typStyle._ProductStyleCodeFormat
+        typEdit._ProductStyleDescriptionFormat = typStyle._ProductStyleDescriptionFormat
+        typEdit.ProductStyleLines = typStyle.ProductStyleLines
+
+        Assert.False(clsProductStyle.UpdateProductStyle(typEdit, typConnection, False))
+
+        Assert.Contains("UpdateOtherChildGroups", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal("Cap", clsProductStyle.GetProductStyle(typStyle.ID, typConnection).Description)
+        Assert.Equal("Cap S", clsProduct.GetProduct(typConnection, typStyle.ProductStyleLines(0).ProductID).LongDescription)
+    End Sub
+
 End Class
