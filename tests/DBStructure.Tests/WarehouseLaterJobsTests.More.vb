@@ -184,4 +184,31 @@ Partial Public Class WarehouseLaterJobsTests
         Assert.Equal("Cap S", clsProduct.GetProduct(typConnection, typStyle.ProductStyleLines(0).ProductID).LongDescription)
     End Sub
 
+    <Fact>
+    Public Sub APrincipalsWarehouseCodeMapsToOursAndBackAndTheAllocationOrderIsSavedFromTheList()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs(1) As Long
+        For nWarehouse As Integer = 0 To 1
+            Dim typWarehouse As New cls_WMS_Warehouse With {.Code = {"NORTH", "SOUTH"}(nWarehouse), .Description = "Depot", .Active = 1}
+            Assert.True(clsWarehouse.InsertWarehouse(typWarehouse, typConnection))
+            lIDs(nWarehouse) = typWarehouse.ID
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1], [NumField2], [Active]) VALUES ('EDI_WAREHOUSECODE_MAPPING', 'M1', 'M1', 'DC-N', @WarehouseID, 3, 1)", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
+
+        Assert.Equal("NORTH", clsWarehouse.GetICSWarehouseCode("DC-N", 3, typConnection))
+        Assert.Equal("", clsWarehouse.GetICSWarehouseCode("DC-N", 4, typConnection))
+        Assert.Equal("DC-N", clsWarehouse.GetPrincipalWarehouseCode(lIDs(0), 3, typConnection))
+        Assert.Equal("SOUTH", clsWarehouse.GetPrincipalWarehouseCode(lIDs(1), 3, typConnection))
+
+        Dim tblOrder As New DataTable
+        tblOrder.Columns.Add("ID", GetType(Long))
+        tblOrder.Columns.Add("AllocationSequence", GetType(Integer))
+        tblOrder.Rows.Add(lIDs(0), 2)
+        tblOrder.Rows.Add(lIDs(1), 1)
+        Assert.True(clsWarehouse.UpdateAllocationSequence(New DataView(tblOrder), typConnection))
+        Assert.Equal(2, clsWarehouse.GetWarehouse(typConnection, lIDs(0), True).AllocationSequence)
+        Assert.Equal(1, clsWarehouse.GetWarehouse(typConnection, lIDs(1), True).AllocationSequence)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
