@@ -211,4 +211,27 @@ Partial Public Class WarehouseLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStorageChargeEditedReplacesItsDaysAndSummaryWithTheNewOnes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "STORAGE_CHARGE", "WMS_StorageCharge", "StorageChargeNo", "STC")
+        Dim typCharge As New cls_WMS_StorageCharge With {.PrincipalID = 3, .WarehouseID = 2, .StartDate = New Date(2024, 3, 1), .EndDate = New Date(2024, 3, 31), .ChargeTotal = 3}
+        typCharge.StorageChargeDetail.Add(New cls_WMS_StorageChargeDetail With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .BinLocationID = 5, .ProductID = 7, .Qty = 1, .ChargeQty = 1, .ChargeRate = 3})
+        typCharge.StorageChargeSummary.Add(New cls_WMS_StorageChargeSummary With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .NumBins = 1, .ChargeQty = 1, .ChargeRate = 3, .ChargeTotal = 3})
+        Assert.True(clsStorageCharge.InsertWMS_StorageCharge(typCharge, False, typConnection))
+        typCharge.ChargeTotal = 9
+        typCharge.StorageChargeDetail.Add(New cls_WMS_StorageChargeDetail With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 2), .BinLocationID = 5, .ProductID = 7, .Qty = 2, .ChargeQty = 2, .ChargeRate = 3})
+        typCharge.StorageChargeSummary(0).ChargeQty = 3
+        typCharge.StorageChargeSummary(0).ChargeTotal = 9
+
+        Assert.True(clsStorageCharge.UpdateWMS_StorageCharge(typCharge, False, typConnection))
+
+        Assert.Equal(9.0, CDbl(clsStorageCharge.GetWMS_StorageCharge(typCharge.ID, typConnection).ChargeTotal))
+        Dim dvDays As DataView = clsStorageChargeDetail.GetStorageChargeDetail(typCharge.ID, typConnection)
+        Assert.Equal(2, dvDays.Count)
+        Assert.Equal(3D, dvDays.Cast(Of DataRowView).Sum(Function(r) CDec(r("ChargeQty"))))
+        Assert.Equal(9D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ChargeTotal] FROM [WMS_StorageChargeSummary] WHERE [StorageChargeID] = " & typCharge.ID).Tables(0).Rows.Cast(Of DataRow).Single()(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
