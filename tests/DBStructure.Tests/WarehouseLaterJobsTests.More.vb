@@ -99,4 +99,139 @@ Partial Public Class WarehouseLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductStyleEditedRenamesItsSizesAddsTheNewOneAndRetiresTheOneDropped()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lSizes() As Long = {TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "S", 0), TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "L", 0), TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "M", 0)}
+        Dim typStyle As New cls_Product With {.Code = "TEE", .LongDescription = "T-shirt", ._ProductStyleCodeFormat = "<<STYLE_CODE>>-<<SIZE_CODE>>", ._ProductStyleDescriptionFormat = "<<STYLE_DESCRIPTION>> <<SIZE_CODE>>"}
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSizes(0)})
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSizes(1)})
+        Assert.True(clsProductStyle.InsertProductStyle(typStyle, typConnection, False))
+        Dim typEdit As cls_Product = clsProductStyle.GetProductStyleProductDetails(typStyle.ID, typConnection)
+        Assert.Equal("TEE", typEdit.Code)
+        typEdit.LongDescription = "Tee shirt"
+        typEdit._ProductStyleCodeFormat = typStyle._ProductStyleCodeFormat
+        typEdit._ProductStyleDescriptionFormat = typStyle._ProductStyleDescriptionFormat
+        typEdit.ProductStyleLines = typStyle.ProductStyleLines
+        typEdit.ProductDescription = New cls_ProductDescription With {.FileContents = "Cotton"}
+        typEdit.ProductStyleLines(0).Active = DBConnector.YesNoType.No
+        typEdit.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSizes(2)})
+
+        Assert.True(clsProductStyle.UpdateProductStyle(typEdit, typConnection, False))
+
+        Assert.Equal("Tee shirt", clsProductStyle.GetProductStyle(typStyle.ID, typConnection).Description)
+        Assert.Equal(DBConnector.YesNoType.No, clsProduct.GetProduct(typConnection, typEdit.ProductStyleLines(0).ProductID).Active)
+        Assert.Equal("Tee shirt L", clsProduct.GetProduct(typConnection, typEdit.ProductStyleLines(1).ProductID).LongDescription)
+        Assert.Equal("Cotton", clsProductDescription.GetProductDescription(typEdit.ProductStyleLines(1).ProductID, typConnection).FileContents)
+        Dim typMedium As cls_Product = clsProduct.GetProduct(typConnection, typEdit.ProductStyleLines(2).ProductID)
+        Assert.Equal("TEE-M", typMedium.Code)
+        Assert.Equal(typStyle.ID, typMedium.ProductStyleID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABatchRenameIsHeldBackWhileTheBatchIsCountedOrAssignedAndWhileTheNewBatchHoldsStock()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPickingID As Long = TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", "PICKJOB", eCustOrdPhysicalStatus.PickJobGenerated)
+        Dim lProductID, lBinID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('CHEESE', 'Cheese')"))
+            lProductID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([WarehouseID], [ProductID], [BinLocationID], [Serial_Batch], [SOHQty], [InStockTake]) VALUES (2, @ProductID, 3, 'B1', 10, 1)", New Hashtable From {{"@ProductID", lProductID}}))
+            lBinID = .Identity
+        End With
+        Dim clsRename As New clsModifyTraceabilityFunction(typConnection) With {.ModifyType = clsModifyTraceabilityFunction.enumModifyType.BatchTraceability}
+        With clsRename.BatchChangeInfo
+            .ProductID = lProductID
+            .Traceability = New cls_ProductTraceability With {.BatchSerialRequired = True}
+            .typSerial.SerialBatch = "B1"
+            .typNewSerial.SerialBatch = "B2"
+        End With
+
+        Assert.True(clsRename.AnyRecordsInStocktake())
+        Assert.True(clsRename.CheckExistingStockForSerialisedProduct())
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [InStockTake] = 0"))
+        Assert.False(clsRename.AnyRecordsInStocktake())
+        Assert.False(clsRename.AnyRecordsInAssignedCustomerOrder())
+        clsRename.BatchChangeInfo.typNewSerial.SerialBatch = "B1"
+        Assert.False(clsRename.CheckExistingStockForSerialisedProduct())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [AssignedToID], [OperationalStatusID]) VALUES ('CO7', '00', 4, @StatusID)", New Hashtable From {{"@StatusID", lPickingID}}))
+            Assert.True(.ExecSQL("INSERT INTO [CustomerOrderBatchDetail] ([CustomerOrderID], [ProdWHBatchBinID]) VALUES (@OrderID, @BinID)", New Hashtable From {{"@OrderID", .Identity}, {"@BinID", lBinID}}))
+        End With
+        Assert.True(clsRename.AnyRecordsInAssignedCustomerOrder())
+        Assert.Contains("clsModifyTraceabilityFunction_7: CO7-00", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductStyleEditWhoseSizeCannotBeSavedIsRolledBackAndReportedAsFailed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typStyle As New cls_Product With {.Code = "CAP", .LongDescription = "Cap", ._ProductStyleCodeFormat = "<<STYLE_CODE>>-<<SIZE_CODE>>", ._ProductStyleDescriptionFormat = "<<STYLE_DESCRIPTION>> <<SIZE_CODE>>"}
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "S", 0)})
+        Assert.True(clsProductStyle.InsertProductStyle(typStyle, typConnection, False))
+        Dim typEdit As cls_Product = clsProductStyle.GetProductStyleProductDetails(typStyle.ID, typConnection)
+        typEdit.LongDescription = "Sun cap"
+        typEdit._ProductStyleCodeFormat = typStyle._ProductStyleCodeFormat
+        typEdit._ProductStyleDescriptionFormat = typStyle._ProductStyleDescriptionFormat
+        typEdit.ProductStyleLines = typStyle.ProductStyleLines
+
+        Assert.False(clsProductStyle.UpdateProductStyle(typEdit, typConnection, False))
+
+        Assert.Contains("UpdateOtherChildGroups", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal("Cap", clsProductStyle.GetProductStyle(typStyle.ID, typConnection).Description)
+        Assert.Equal("Cap S", clsProduct.GetProduct(typConnection, typStyle.ProductStyleLines(0).ProductID).LongDescription)
+    End Sub
+
+    <Fact>
+    Public Sub APrincipalsWarehouseCodeMapsToOursAndBackAndTheAllocationOrderIsSavedFromTheList()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs(1) As Long
+        For nWarehouse As Integer = 0 To 1
+            Dim typWarehouse As New cls_WMS_Warehouse With {.Code = {"NORTH", "SOUTH"}(nWarehouse), .Description = "Depot", .Active = 1}
+            Assert.True(clsWarehouse.InsertWarehouse(typWarehouse, typConnection))
+            lIDs(nWarehouse) = typWarehouse.ID
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1], [NumField2], [Active]) VALUES ('EDI_WAREHOUSECODE_MAPPING', 'M1', 'M1', 'DC-N', @WarehouseID, 3, 1)", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
+
+        Assert.Equal("NORTH", clsWarehouse.GetICSWarehouseCode("DC-N", 3, typConnection))
+        Assert.Equal("", clsWarehouse.GetICSWarehouseCode("DC-N", 4, typConnection))
+        Assert.Equal("DC-N", clsWarehouse.GetPrincipalWarehouseCode(lIDs(0), 3, typConnection))
+        Assert.Equal("SOUTH", clsWarehouse.GetPrincipalWarehouseCode(lIDs(1), 3, typConnection))
+
+        Dim tblOrder As New DataTable
+        tblOrder.Columns.Add("ID", GetType(Long))
+        tblOrder.Columns.Add("AllocationSequence", GetType(Integer))
+        tblOrder.Rows.Add(lIDs(0), 2)
+        tblOrder.Rows.Add(lIDs(1), 1)
+        Assert.True(clsWarehouse.UpdateAllocationSequence(New DataView(tblOrder), typConnection))
+        Assert.Equal(2, clsWarehouse.GetWarehouse(typConnection, lIDs(0), True).AllocationSequence)
+        Assert.Equal(1, clsWarehouse.GetWarehouse(typConnection, lIDs(1), True).AllocationSequence)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStorageChargeEditedReplacesItsDaysAndSummaryWithTheNewOnes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "STORAGE_CHARGE", "WMS_StorageCharge", "StorageChargeNo", "STC")
+        Dim typCharge As New cls_WMS_StorageCharge With {.PrincipalID = 3, .WarehouseID = 2, .StartDate = New Date(2024, 3, 1), .EndDate = New Date(2024, 3, 31), .ChargeTotal = 3}
+        typCharge.StorageChargeDetail.Add(New cls_WMS_StorageChargeDetail With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .BinLocationID = 5, .ProductID = 7, .Qty = 1, .ChargeQty = 1, .ChargeRate = 3})
+        typCharge.StorageChargeSummary.Add(New cls_WMS_StorageChargeSummary With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .NumBins = 1, .ChargeQty = 1, .ChargeRate = 3, .ChargeTotal = 3})
+        Assert.True(clsStorageCharge.InsertWMS_StorageCharge(typCharge, False, typConnection))
+        typCharge.ChargeTotal = 9
+        typCharge.StorageChargeDetail.Add(New cls_WMS_StorageChargeDetail With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 2), .BinLocationID = 5, .ProductID = 7, .Qty = 2, .ChargeQty = 2, .ChargeRate = 3})
+        typCharge.StorageChargeSummary(0).ChargeQty = 3
+        typCharge.StorageChargeSummary(0).ChargeTotal = 9
+
+        Assert.True(clsStorageCharge.UpdateWMS_StorageCharge(typCharge, False, typConnection))
+
+        Assert.Equal(9.0, CDbl(clsStorageCharge.GetWMS_StorageCharge(typCharge.ID, typConnection).ChargeTotal))
+        Dim dvDays As DataView = clsStorageChargeDetail.GetStorageChargeDetail(typCharge.ID, typConnection)
+        Assert.Equal(2, dvDays.Count)
+        Assert.Equal(3D, dvDays.Cast(Of DataRowView).Sum(Function(r) CDec(r("ChargeQty"))))
+        Assert.Equal(9D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ChargeTotal] FROM [WMS_StorageChargeSummary] WHERE [StorageChargeID] = " & typCharge.ID).Tables(0).Rows.Cast(Of DataRow).Single()(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
