@@ -1,4 +1,4 @@
-''' <summary>More of the services' later jobs: a master document kept on the server, customer orders queued together, and a widget line's code checked.</summary>
+''' <summary>More of the services' later jobs: a master document kept on the server, customer orders queued together, a remittance advice's attachment, and a widget line's code checked.</summary>
 Partial Public Class ServicesLaterJobsTests
 
     <Fact>
@@ -31,6 +31,34 @@ Partial Public Class ServicesLaterJobsTests
         Assert.True(New clsEmailLog.CustomerOrder(typConnection).EmailCustomerOrder(New List(Of Long) From {lOrderID}))
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "Order CO-8 despatched", "Docket_CO-8.pdf", "orders@acme.test")
+    End Sub
+
+    <Fact>
+    Public Sub ARemittanceAdvicesMailIsSentWithTheAdvicePrintedToPdfFromItsLayout()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Remittance, EnumEmailLogDetailRunType.RemittanceAdvice)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Remittance, "MAILMERGE_REMITTANCE", "Remittance <<PAYMENTNO>>", "RA_<<PAYMENTNO>>")
+        Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
+        Dim lPaymentID As Long = Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [CreditorID], [BatchReferenceNo]) VALUES ('PAY-8', @p0, '')", lCreditorID)
+        ' The advice's stored layout: one row a payment, found by the %PaymentID% the print hands it.
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "REMITTANCE_ADVICE_PRINT", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Remittance advice</LABEL></HEADER>" &
+                      "<BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">PaymentNo</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [PaymentNo] FROM [FMS_CreditorPaymentsHeader] WHERE [ID] = %PaymentID%<|END|>"}, typConnection))
+        Assert.True(New clsEmailLog.Remittance(typConnection).EmailRemittance(New List(Of Long) From {lPaymentID}))
+        Dim objLog As New clsEmailLog(typConnection)
+        Assert.True(objLog.CreateOutstandingEmail())
+
+        Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(db.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)
+        Dim sOutput As String = Path.Combine(sFolder, "out") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sOutput)
+        Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
+        Assert.Equal({"RA_PAY-8.pdf"}, lstAttachments.Select(Function(a) a.Name).ToArray)
+        lstAttachments.ForEach(Sub(a) a.Dispose())
+        Assert.StartsWith("%PDF", File.ReadAllText(sOutput & "RA_PAY-8.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
     End Sub
 
     <Fact>
