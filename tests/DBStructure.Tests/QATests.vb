@@ -10,7 +10,7 @@ Public Class QATests
     End Function
 
     ''' <summary>Saves a yes/no question with the given code and returns it.</summary>
-    Private Shared Function SaveQuestion(typConnection As clsConnectionVars, sCode As String) As cls_QA_Question
+    Friend Shared Function SaveQuestion(typConnection As clsConnectionVars, sCode As String) As cls_QA_Question
         Dim typQuestion As New cls_QA_Question With {.Code = sCode, .Question = sCode & "?", .AnswerType = 1, .AnswerRequiredFlag = YesNoType.Yes}
         Assert.True(clsQA_Question.InsertQA_Question(typQuestion, typConnection))
         Return typQuestion
@@ -84,7 +84,7 @@ Public Class QATests
     End Sub
 
     ''' <summary>The parameters the user update log looks its reference and update types up in.</summary>
-    Private Shared Sub SeedUserUpdateLogTypes(typConnection As clsConnectionVars)
+    Friend Shared Sub SeedUserUpdateLogTypes(typConnection As clsConnectionVars)
         TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QA_ANSWERS", eUserUpdateReferenceType.FML_QA_AnswersHeader)
         TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QA_ANSWERS_LINE", eUserUpdateReferenceType.FML_QA_AnswersLine)
         TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_TYPE", "CREATED", eUserUpdateType.Created)
@@ -119,7 +119,7 @@ Public Class QATests
     End Sub
 
     ''' <summary>Saves a master property (a QA characteristic such as viscosity) in the category Liquid and returns its ID, read as its caller reads it.</summary>
-    Private Shared Function SaveMasterProperty(typConnection As clsConnectionVars, sProperty As String, dDisplayOrder As Double) As Long
+    Friend Shared Function SaveMasterProperty(typConnection As clsConnectionVars, sProperty As String, dDisplayOrder As Double) As Long
         Dim lCategoryID As Long = TestDatabase.AddParam(typConnection, "QA_PROPERTY_CATEGORY_GROUP", "Liquid", 0)
         Dim typProperty As New cls_QA_MasterProperties With {.SectionText = "Physical", .CategoryText = "Liquid", .CategoryPID = lCategoryID, .Property = sProperty, .Description = sProperty & " at 25C", .DisplayOrder = dDisplayOrder}
         Assert.True(clsQAMasterProperties.InsertQA_MasterProperties(typProperty, typConnection))
