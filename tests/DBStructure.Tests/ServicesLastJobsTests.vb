@@ -88,4 +88,142 @@ Public Class ServicesLastJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnAuditEntryIsWrittenInTheBatchOfTheChangeItRecords()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        ' Within a record's insert, the reference and description are SQL expressions of that batch: here the new record's ID.
+        Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D009', 'Nine Stores') " & vbNewLine &
+                               clsAuditLog.GetSQLAuditLog_WithinSourceInsert(EnumAuditLog_SourceName.Debtor, EnumAuditLog_Action.Entry, "CAST(@@IDENTITY AS NVARCHAR(20))", "'Debtor added'", typConnection)),
+                    db.GetErrorException()?.Message)
+        Dim lDebtorID As Long = CLng(db.GetDataTable("SELECT [ID] FROM [Debtor] WHERE [DebtorNo] = 'D009'").Rows(0)(0))
+        ' A change's entry takes its reference and description as they are.
+        Assert.True(db.ExecSQL("UPDATE [Debtor] SET [DebtorName] = 'Nine''s Stores' WHERE [ID] = " & lDebtorID & vbNewLine &
+                               clsAuditLog.GetSQLAuditLog(EnumAuditLog_SourceName.Debtor, EnumAuditLog_Action.Edit, "D009", "Name is now Nine's Stores", typConnection)),
+                    db.GetErrorException()?.Message)
+
+        Dim typAdded As cls_AuditLog = clsAuditLog.GetAuditLog(" WHERE [ActionEnum] = " & CInt(EnumAuditLog_Action.Entry), typConnection)
+        Assert.Equal({CStr(lDebtorID), "Debtor added", Environment.MachineName}, {typAdded.ReferenceCode, typAdded.Description, typAdded.SourcePCName})
+        Dim typEdited As cls_AuditLog = clsAuditLog.GetAuditLog(" WHERE [ActionEnum] = " & CInt(EnumAuditLog_Action.Edit), typConnection)
+        Assert.Equal({"D009", "Name is now Nine's Stores"}, {typEdited.ReferenceCode, typEdited.Description})
+        Assert.Equal({typConnection.chlHandler.UserID, typConnection.chlHandler.UserID}, {typAdded.UserID, typEdited.UserID})
+        Assert.Equal(EnumAuditLog_SourceName.Debtor, typEdited.SourceEnum)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AGenericDocumentsMailIsSentFromItsSendersAddressOfTheTemplatesSenderType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrder, EnumEmailLogDetailRunType.CustomerOrder)
+        Dim lDebtorTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "DEBTOR", ReferenceType.DEBTOR)
+        Dim lWarehouseTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "WAREHOUSE", ReferenceType.WAREHOUSE)
+        ' One statement names the order's receiver and its sender, the warehouse it leaves from.
+        Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_PARTIES', 'SELECT [CustomerID] AS [ReceiverID], [WarehouseID] AS [SenderID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order parties')")
+        Dim lMailTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [NumField3], [NumField4], [FlagField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @p0, @p1, @p2, @p3, 1, 'MAILMERGE_CUSTOMER_ORDER')",
+                                      CInt(EnumEmailAndExportType.CustomerOrder), lWarehouseTypeID, lDebtorTypeID, lStatementID)
+        Dim lDespatchTypeID As Long = TestDatabase.AddParam(typConnection, "EMAIL_TYPE", "DESPATCH", 0)
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Despatch", .TemplateForID = lMailTypeID, .Sender = "office@example.test", .SenderEmailTypeID = lDespatchTypeID,
+                                                               .Subject = "Order <<ORDERNO>> despatched", .Active = 1, .Filename = "Docket_<<ORDERNO>>", .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".RTF"), "{\rtf1\ansi Your order is on its way.}")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
+        ' The warehouse has a default address and one of the despatch type: the template's type wins.
+        For Each typEmail In {New cls_Email With {.EmailTypeID = 0, .EmailAddress = "north@example.test", .IsDefault = 1},
+                              New cls_Email With {.EmailTypeID = lDespatchTypeID, .EmailAddress = "despatch.north@example.test"}}
+            typEmail.ReferenceID = 4
+            typEmail.ReferenceType = ReferenceType.WAREHOUSE
+            Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(typEmail, typConnection)))
+        Next
+        Dim lOrderID As Long = Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [CustomerID], [WarehouseID], [Reference]) VALUES ('CO-8', @p0, 4, 'PO 56')", lDebtorID)
+
+        Assert.True(New clsEmailLog.CustomerOrder(typConnection).EmailCustomerOrder(lOrderID, "PO 56"))
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "Order CO-8 despatched", "Docket_CO-8.pdf", "orders@acme.test")
+        Assert.Equal("despatch.north@example.test", db.GetDataTable("SELECT [Sender] FROM [EmailLogLines]").Rows(0)(0).ToString)
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoiceTemplateOffersItsStatementsFieldsUnderTheSitesCaptionsWithoutTheCompanyColumns()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Each stripped column stands on its own line of the stored statement.
+        Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('EMAIL_INVOICE_FIELDS', @p0, 'Invoice fields')",
+            "SELECT [FMS_InvoiceHeader].[InvoiceNo] AS [%InvoiceNo%], '%Current%' AS [Period]" & vbCrLf &
+            ", [Companyinfo].TradingName AS [Trading]" & vbCrLf &
+            "FROM [FMS_InvoiceHeader] LEFT JOIN [CompanyInfo] ON 1 = 1")
+        Add(typConnection, "INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText]) VALUES ('EMAIL_INVOICE_FIELDS', 'InvoiceNo', 'Invoice no')")
+        Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo]) VALUES ('INV-1')")
+
+        Dim dtvFields As DataView = clsEmailDocumentTemplate.GetDebtorFields("EMAIL_INVOICE_FIELDS", New Hashtable From {{"invoiceno", "Invoice number"}}, typConnection)
+
+        Assert.Equal({"Invoice number", "Period"}, dtvFields.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray)
+        Assert.Equal(0, dtvFields.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentTemplatesDataIsReadFromItsNamedStatementWithTheScreensValues()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('LETTER_DEBTORS', 'SELECT [DebtorNo], [DebtorName] FROM [Debtor] WHERE [DebtorNo] LIKE ''%prefix%%'' ORDER BY [DebtorNo]', 'Letter debtors')")
+        For Each sCode In {"ACME", "ACORN", "BOLT"}
+            Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES (@p0, @p0)", sCode)
+        Next
+
+        ' The screen's values replace their names in the statement, whatever their case.
+        Dim dtvData As DataView = clsDocumentTemplate.GetGridConfigDataViewForDocumentTemplate("LETTER_DEBTORS", typConnection, New Hashtable From {{"%Prefix%", "AC"}})
+        Assert.Equal({"ACME", "ACORN"}, dtvData.Cast(Of DataRowView).Select(Function(r) r("DebtorNo").ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' A statement that isn't stored is reported by its name.
+        Assert.Null(clsDocumentTemplate.GetGridConfigDataViewForDocumentTemplate("LETTER_NONE", typConnection))
+        Assert.Contains("[LETTER_NONE] cannot be found", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheLatestThreeDocumentTemplatesAreListed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each sCode In {"T1", "T2", "T3", "T4"}
+            Assert.True(clsDocumentTemplate.InsertDocumentTemplate(New cls_DocumentTemplate With {.Template_Code = sCode, .Template_Name = "Letter " & sCode}, typConnection))
+        Next
+
+        Dim tblTop As DataTable = typConnection.dbcConnector.GetDataTable(clsDocumentTemplate.GetTop3SQL_DocumentTemplate(typConnection, " ORDER BY [ID] DESC"))
+
+        Assert.Equal({"T4", "T3", "T2"}, tblTop.Rows.Cast(Of DataRow).Select(Function(r) r("Template_Code").ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrdersMailIsSentWithTheOrderPrintedToPdfAsItsAttachment()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim db = typConnection.dbcConnector
+        typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.StockOrder, EnumEmailLogDetailRunType.StockOrder)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.StockOrder, "MAILMERGE_STOCK_ORDER", "Your order <<CUSTOMERREFERENCE>> has arrived", "SO_Receipt")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "stores@acme.test")
+        Dim lPrincipalID As Long = Add(typConnection, "INSERT INTO [WMS_Principal] ([CustomerID]) VALUES (@p0)", lDebtorID)
+        ' The order, saved as the program saves it, and its print format.
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        For Each kvp In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Stock order %OrderNo%</LABEL></HEADER>"}),
+                         ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}
+            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('STOCK_ORDER_PRINT_FORMAT', @p0, @p0, @p1, 10, GETDATE())", kvp(0), kvp(1))
+        Next
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = 2, .PrincipalID = lPrincipalID, .CustomerReference = "REF-77", .OrderDate = Today, .StockOrderLines = {}}
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Assert.True(New clsEmailLog.StockOrder(typConnection).EmailStockOrder(typOrder.ID))
+        Dim objLog As New clsEmailLog(typConnection)
+        Assert.True(objLog.CreateOutstandingEmail())
+
+        ' As the mail is sent, its attachment is the order printed to PDF under the line's file name.
+        Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(db.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)
+        Dim sOutput As String = Path.Combine(sFolder, "out") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sOutput)
+        Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
+        Assert.Equal({"SO_Receipt"}, lstAttachments.Select(Function(a) a.Name).ToArray)
+        lstAttachments.ForEach(Sub(a) a.Dispose())
+        Assert.StartsWith("%PDF", File.ReadAllText(sOutput & "SO_Receipt"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
