@@ -226,4 +226,38 @@ Public Class ServicesLastJobsTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub AManifestInTransitAlertsEachOfItsDeliveryConsignmentsOnce()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_InTransit_Alert, EnumEmailLogDetailRunType.Consignment_InTransit_Alert)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_InTransit_Alert, "MAILMERGE_CONSIGNMENT_ALERT", "<<CONSIGNMENTNO>> is on its way", "CN_<<CONSIGNMENTNO>>")
+        Dim lGroupID As Long = EmailJobsTests.AddEnumParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "TRANSPORT", 0)
+        Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'CONSIGNMENT_IN_TRANSIT_ALERT', @p1)", lGroupID, clsYesNoVar.Yes(typConnection))
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test")
+        TransportTests.SeedConsignmentNumbering(typConnection)
+        Dim lstConsignmentIDs As New List(Of Long)
+        For Each sReceiver In {"goods-in@receiver.test", "yard@other.test"}
+            Dim lReceiverID As Long = Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES (@p0, @p0)", sReceiver)
+            Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lReceiverID, .ReferenceType = ReferenceType.SENDERRECEIVER, .EmailAddress = sReceiver, .IsDefault = 1}, typConnection)))
+            Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .ReceiverID = lReceiverID, .SenderName = "Acme Pty Ltd", .ReceiverName = sReceiver}
+            typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
+            typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}
+            typConsignment.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}
+            Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
+            lstConsignmentIDs.Add(typConsignment.ID)
+        Next
+        ' The first consignment is delivered by the manifest in two lines; the second is only picked up by it.
+        Dim sAddLine As String = "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [ManifestType]) VALUES (7, @p0, @p1)"
+        Add(typConnection, sAddLine, lstConsignmentIDs(0), CInt(e_ManifestType.Delivery))
+        Add(typConnection, sAddLine, lstConsignmentIDs(0), CInt(e_ManifestType.Delivery))
+        Add(typConnection, sAddLine, lstConsignmentIDs(1), CInt(e_ManifestType.Pickup))
+
+        Using objAlert As New clsEmailLog.ConsignmentInTransitAlert(typConnection)
+            objAlert.EmailManifestConsignmentsInTransitAlert(7)
+        End Using
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 is on its way", "CN_CN000001", "goods-in@receiver.test")
+    End Sub
+
 End Class
