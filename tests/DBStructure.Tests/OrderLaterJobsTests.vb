@@ -134,7 +134,7 @@ Public Class OrderLaterJobsTests
     End Sub
 
     <Fact>
-    Public Sub GatheredRequestEditedReplacesItsLinesAndALineCanBeRepriced()
+    Public Sub GatheredRequestEditedReplacesItsLinesAndALineIsRepricedAndAllocatedItsOrderLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "PURCHASEREQUESTTOORDER", "PurchaseRequestToOrder", "RequestToOrderNo", "RO")
         Dim typGather As New cls_PurchaseRequestToOrder With {.SupplierID = 3, .WarehouseID = 4, .ProductID = 31}
@@ -155,6 +155,11 @@ Public Class OrderLaterJobsTests
         typLine.CostPrice = 5.5D
         Assert.True(clsPurchaseRequestToOrderLine.UpdatePurchaseRequestToOrderLine(typLine, typConnection))
         Assert.Equal(5.5D, clsPurchaseRequestToOrderLine.GetPurchaseRequestToOrderLine(typLine.ID, typConnection).CostPrice)
+        ' The purchase order line bought for it is allocated to the request line.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseOrderLine] ([PurchaseOrderID], [ProductID], [QtyOrdered]) VALUES (7, 31, 5)"))
+        Dim lOrderLineID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsPurchaseOrderLine.AllocateRequestToLine(lOrderLineID, 53, typConnection))
+        Assert.Equal(53L, clsPurchaseOrderLine.GetPurchaseOrderLine(lOrderLineID, False, typConnection).PurchaseRequestLineID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
