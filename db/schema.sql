@@ -386,7 +386,7 @@ CREATE TABLE [SQL_Statements] (
     [IsModified] INT NOT NULL DEFAULT 0,
     [PreventInstantSearch] INT NOT NULL DEFAULT 0,
     [Notes] NVARCHAR(MAX) NULL,
-    [Title] NVARCHAR(255) NULL
+    [Title] NVARCHAR(255) NULL DEFAULT ''
 )
 GO
 CREATE TABLE [GridInfo] (
@@ -741,7 +741,8 @@ CREATE TABLE [SalesOrder] (
     [ExchangeRate] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [AllowReceiptByCarton] INT NOT NULL DEFAULT 0,
     [ActualDespatchDate] DATETIME NULL,
-    [StockReOrderID] INT NOT NULL DEFAULT 0
+    [StockReOrderID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- The GL calendar: one row a period of a GL year, with an open/closed status (a GL_PERIOD_STATUS
@@ -2454,7 +2455,8 @@ CREATE TABLE [WMS_StockTransaction] (
     [isExported] INT NOT NULL DEFAULT 0,
     [IsProcessed] INT NOT NULL DEFAULT 0,
     [DocDateOpenBalQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [TxnDateOpenBalQty] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [TxnDateOpenBalQty] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 -- Transport (TMS): drivers, fleet (vehicles) and vehicle types, each with its text by language.
@@ -5871,7 +5873,28 @@ CREATE TABLE [TMS_ConsignmentPallet] (
     [QtyIn] FLOAT NOT NULL DEFAULT 0,
     [QtyOut] FLOAT NOT NULL DEFAULT 0,
     [PalletTransferNo] NVARCHAR(255) NULL,
-    [QtyExchange] FLOAT NOT NULL DEFAULT 0
+    [QtyExchange] FLOAT NOT NULL DEFAULT 0,
+    [IsManuallyCompleted] INT NOT NULL DEFAULT 0,
+    [PODID] INT NOT NULL DEFAULT 0,
+    [IsOnPOD] INT NOT NULL DEFAULT 0
+)
+GO
+-- The devices' pallet counts waiting to be filed (clsTMS_ConsignmentPallet.ProcessPDAConsignmentPalletQueue copies a row
+-- in with INSERT ... SELECT and no column list, so TMS_ConsignmentPallet's columns after ID follow the nine it selects).
+CREATE TABLE [PDA_ConsignmentPalletQueue] (
+    [ID] INT IDENTITY(1,1) PRIMARY KEY,
+    [PDAUID] NVARCHAR(255) NULL,
+    [ConsignmentID] INT NOT NULL DEFAULT 0,
+    [PalletCompanyID] INT NOT NULL DEFAULT 0,
+    [QtyIn] FLOAT NOT NULL DEFAULT 0,
+    [QtyOut] FLOAT NOT NULL DEFAULT 0,
+    [PalletTransferNo] NVARCHAR(255) NULL,
+    [QtyExchange] FLOAT NOT NULL DEFAULT 0,
+    [IsManuallyCompleted] INT NOT NULL DEFAULT 0,
+    [PODID] INT NOT NULL DEFAULT 0,
+    [IsOnPOD] INT NOT NULL DEFAULT 0,
+    [LastUpdated] DATETIME NULL,
+    [LastUserID] INT NOT NULL DEFAULT 0
 )
 GO
 -- A consignment's photos, filed from the devices' queue (clsConsignmentPhotos.ProcessPDAConsignmentPhotoQueue copies a
@@ -14588,6 +14611,11 @@ GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_CONSIGNMENT_AUDIT_LOG',
     'SELECT * FROM (SELECT Q.[ID], Q.[ManifestID], Q.[WhenQueued], ISNULL(M.[ManifestNumber], '''') AS [ManifestNumber] FROM [PDA_ManifestQueue] Q LEFT JOIN [TMS_Manifest] M ON M.[ID] = Q.[ManifestID]) AS [PDA_ManifestQueue]',
     'Consignment audit log mail merge')
+GO
+-- A purchase credit's mail merge (the generic builder's, for its supplier): the run appends " WHERE [ID] = <credit>".
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMERGE_PURCHASE_CREDIT',
+    'SELECT * FROM (SELECT PC.[ID], PC.[CreditNo], PC.[CreditDate], PC.[Reference], PC.[TotalAmount], ISNULL(C.[Code], '''') AS [SupplierCode], ISNULL(C.[Name], '''') AS [SupplierName] FROM [PurchaseCredit] PC LEFT JOIN [Creditor] C ON C.[ID] = PC.[SupplierID]) AS [PurchaseCredit]',
+    'Purchase credit mail merge')
 GO
 -- ==== Transport's fleet, diaries, report designer, registers and tyres: tables, functions and stored statements ====
 -- A debtor's or sender/receiver's delivery charge accounts (ReferenceTypeEnum 1 debtor, 2 sender/receiver)
