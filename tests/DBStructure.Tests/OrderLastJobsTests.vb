@@ -44,6 +44,26 @@ Public Class OrderLastJobsTests
     End Sub
 
     <Fact>
+    Public Sub MadeProductRemovedFromAnOrderCancelsTheManufacturingJobMadeForItsLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCancelledID As Long = MfgJobTests.SeedStatus(typConnection, "CANCELLED", ICS_Enums.MFG_JOB_STATUS.Cancelled)
+        Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lFrame As Long = MfgJobTests.SeedProduct(typConnection, "FRAME")
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, MfgJobTests.SeedProduct(typConnection, "TUBE"), lScheduledID)
+        typJob.SalesOrderLineID = 77
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [MakeItem] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lFrame}}))
+        Dim typOrder As New cls_SalesOrder With {.SalesOrderLines = {New cls_SalesOrderLine With {.ID = 77, .ProductID = lFrame, .QtyOrdered = 10}}}
+        Dim dtsLines As New DataSet
+        dtsLines.Tables.Add("Lines").Columns.Add("ProductID", GetType(Long))
+
+        Assert.True(clsSalesOrderMakeProduct.HasMakeProductBeenRemoved(typOrder, dtsLines, typConnection))
+
+        Assert.Equal({"frmSalesOrder_90: 1, FRAME", "frmSalesOrder_92: 1"}, Messages(typConnection))
+        Assert.Equal(lCancelledID, CLng(typConnection.dbcConnector.GetDataSet("SELECT [StatusID] FROM [MFG_Job] WHERE [ID] = " & typJob.ID).Tables(0).Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub RecentlyOrderedProductEditedIsReadBackByItsID()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(clsRecentOrderedProd.InsertWMS_RecentOrderedProd(New cls_WMS_RecentOrderedProd With {.ProductID = 31, .WarehouseID = 4}, typConnection))
