@@ -316,4 +316,24 @@ Partial Public Class TransportLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ReportAndThenItsBuilderAreDeletedWithWhatTheyHoldOnceEachIsConfirmed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Sales", .Description = "Sales orders"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "Sales", .ViewAlias = "S", .ViewOrder = 1})
+        typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "OrderNo", .FieldAlias = "Order", .FieldOrder = 1})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = "Open orders", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}
+        typReport.ReportCriteria.Add(New cls_DWZ_Report_Criteria(typConnection) With {.FieldAlias = "Order", .SearchString = "SO"})
+        Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
+        Dim clsCommon As New clsDWZ_Common(typConnection)
+
+        ' No form shows the report, so only the delete itself is asked (and answered Yes); then the builder is free.
+        Assert.True(clsCommon.DeleteDWZReport(typReport.ID))
+        Assert.True(clsCommon.DeleteDWZBuilder(typBuilder.ID))
+
+        Assert.Equal("0|0|0|0|0", Rows(typConnection, "SELECT (SELECT COUNT(*) FROM [DWZ_Report]), (SELECT COUNT(*) FROM [DWZ_Report_Criteria]), (SELECT COUNT(*) FROM [DWZ_Builder]), (SELECT COUNT(*) FROM [DWZ_Builder_View]), (SELECT COUNT(*) FROM [DWZ_Builder_Field])"))
+        Assert.Equal({"clsDWZ_Report_2", "clsDWZ_Builder_2"}, typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.None).Select(Function(s) s.Substring(20)).ToArray())
+    End Sub
+
 End Class
