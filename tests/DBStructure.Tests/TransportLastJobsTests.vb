@@ -145,4 +145,49 @@ Public Class TransportLastJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ManifestLineIsMovedToAnotherVehicleInTheCallersTransaction()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sLine As String = "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [ManifestFleetID]) VALUES (5, @p0, 31)"
+        Dim lMovedID As Long = Add(typConnection, sLine, 8)
+        Add(typConnection, sLine, 9)
+
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsManifestLine.UpdateManifestFleet(lMovedID, 32, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Assert.Equal("8|32;9|31", Rows(typConnection, "SELECT [ConsignmentID], [ManifestFleetID] FROM [TMS_ManifestLine] ORDER BY [ConsignmentID]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PalletLoadLinesAreSummedByProductWithTheirOrdersAndEachPalletBeneath()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLoadID As Long = Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo]) VALUES ('PL-1')")
+        Dim lApplesID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('APL', 'Apples')")
+        Dim lPearsID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('PRS', 'Pears')")
+        Dim sOrder As String = "INSERT INTO [SalesOrder] ([OrderNo], [DeliveryDate]) VALUES (@p0, @p1)"
+        Dim lFirstOrderID As Long = Add(typConnection, sOrder, "SO1", #3/12/2026#)
+        Dim lSecondOrderID As Long = Add(typConnection, sOrder, "SO2", #3/12/2026#)
+        Dim sLine As String = "INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [QtyShipped]) VALUES (@p0, @p1, @p2)"
+        Dim lstOrderLineIDs As New List(Of Long) From {Add(typConnection, sLine, lFirstOrderID, lApplesID, 10), Add(typConnection, sLine, lSecondOrderID, lApplesID, 5), Add(typConnection, sLine, lSecondOrderID, lPearsID, 7)}
+        Dim typLoad As New cls_WMS_PalletLoad With {.ID = lLoadID}
+        For iPallet As Integer = 0 To 2
+            Dim lPackageID As Long = Add(typConnection, "INSERT INTO [WMS_Package] ([PalletNo]) VALUES (@p0)", "P-" & (iPallet + 1))
+            typLoad.PalletLines.Add(New cls_WMS_PalletLoadLine With {.PackageID = lPackageID, .SalesOrderLineID = lstOrderLineIDs(iPallet)})
+        Next
+        Assert.True(clsPalletLoadLine.SaveLines(typLoad, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Dim dtvLines As DataView = clsPalletLoadLine.GetPalletLoadLinesView(lLoadID, typConnection)
+
+        clsPalletLoad.ProcessPalletLines(dtvLines, typConnection)
+
+        dtvLines.Sort = "ProductCode"
+        Dim sProducts As String = String.Join(";", dtvLines.Cast(Of DataRowView).Select(Function(r) String.Join("|", r("ProductCode"), r("NumPallets"), CDec(r("Quantity")), r("OrderNo"), CDate(r("DateWanted")).ToString("yyyy-MM-dd"))))
+        Assert.Equal("APL|2|15|SO1, SO2|2026-03-12;PRS|1|7|SO2|2026-03-12", sProducts)
+        Dim sPallets As String = String.Join(",", dtvLines(0).Row.GetChildRows("ProductPallets").Select(Function(r) r("PalletNo").ToString))
+        Assert.Equal("P-1,P-2", sPallets)
+        Assert.Equal(3, dtvLines.Table.DataSet.Tables("grdPalletLoadPallets").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
