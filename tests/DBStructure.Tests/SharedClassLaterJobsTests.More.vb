@@ -289,4 +289,41 @@ Partial Public Class SharedClassLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProofOfDeliveryKeptAsAPdfIsShownWithThePdfIcon()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
+        Using bmpIcon As New Drawing.Bitmap(5, 3), stmIcon As New MemoryStream
+            bmpIcon.Save(stmIcon, Drawing.Imaging.ImageFormat.Png)
+            Assert.True(clsImages.InsertImages(New cls_Images With {.Name = "PDF_ICON", .ImageContent = stmIcon.ToArray, .Width = 5, .Height = 3, .Filename = "pdf.png"}, typConnection))
+        End Using
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [PODImageFilename]) VALUES ('CN000002', 'POD_CN000002_1.pdf')")
+
+        Dim typPOD As cls_POD = clsPOD.GetPODDetail(lConsignmentID, typConnection)
+        Assert.Equal("POD_CN000002_1.pdf", typPOD.PODImageFilename)
+        Assert.Equal("5x3", typPOD.PODImage.Width & "x" & typPOD.PODImage.Height)
+        Assert.Same(typPOD.PODImage, clsPOD.GetPDFIcon(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABatchCardsLabourIsCostedFromItsTimeCardsAtTheEmployeesRateWithTheWorkCentresOverhead()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTypeID As Long = TestDatabase.AddParam(typConnection, "EMPLOYEE_TYPE", "OPERATOR", 30)
+        Dim lEmployeeID As Long = Add(typConnection, "INSERT INTO [Employee] ([EmployeeNo], [Name], [Active], [EmployeeTypeID]) VALUES ('E07', 'Kim Lee', 1, @p0)", lTypeID)
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8, .OverheadPerc = 10}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        ' Eight normal hours, an hour and a half at time and a half, an hour at double time on batch card 9; another card's hour aside.
+        Assert.True(clsTimeCard.SaveMFG_TimeCard(New cls_MFG_TimeCard With {.EmployeeID = lEmployeeID, .WorkCentreID = typCentre.ID, .BatchCardID = 9, .TimeCardDate = #3/2/2027#, .NormalHours = 8, .TimeHalfHours = 1.5, .DoubleHours = 1}, typConnection))
+        Assert.True(clsTimeCard.SaveMFG_TimeCard(New cls_MFG_TimeCard With {.EmployeeID = lEmployeeID, .WorkCentreID = typCentre.ID, .BatchCardID = 10, .TimeCardDate = #3/3/2027#, .NormalHours = 1}, typConnection))
+
+        Assert.Equal(10.5D, clsTimeCard.GetBatchCardHours(9, typConnection))
+        Dim decLabour As Decimal = 0, decOverhead As Decimal = 0
+        Assert.True(clsTimeCard.SetTotalLabourCost(0, 9, decLabour, decOverhead, typConnection))
+        Assert.Equal(367.5D, decLabour)
+        Assert.Equal(36.75D, decOverhead)
+        Assert.Equal(8D, CDec(clsTimeCard.GetMFG_TimeCard(" WHERE [BatchCardID] = 9", typConnection).NormalHours))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
