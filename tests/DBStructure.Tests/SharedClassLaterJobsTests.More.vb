@@ -326,4 +326,20 @@ Partial Public Class SharedClassLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ASelectionsFieldIsAddedAndCorrectedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typSelection As New cls_SelectionHeader With {.ProgramsReference = "frmDebtorListing", .Code = "NSW", .Description = "NSW customers"}
+        Assert.True(clsSelectionHeader.InsertSelectionHeader(typSelection, typConnection))
+
+        Assert.True(clsSelectionDetail.InsertSelectionDetail(New cls_SelectionDetail With {.SelectionHeaderID = typSelection.ID, .ProgramsFieldName = "StateCode", .FieldDescription = "State", .SelectionType = "=", .Value1 = "NSW", .Active = 1}, typConnection))
+        Dim typField As cls_SelectionDetail = clsSelectionDetail.GetSelectionDetail(" WHERE [SelectionHeaderID] = " & typSelection.ID, typConnection)
+        typField.Value1 = "VIC"
+        Assert.True(clsSelectionDetail.UpdateSelectionDetail(typField, typConnection))
+
+        Assert.Equal("StateCode = VIC", String.Join(" ", From d In clsSelectionHeader.GetSelectionHeader(typSelection.ID, typConnection, True).SelectionDetails Select d.ProgramsFieldName & " " & d.SelectionType & " " & d.Value1))
+        Assert.Equal("VIC", clsSelectionDetail.GetSelectionDetail(typField.ID, typConnection).Value1)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
