@@ -319,12 +319,14 @@ Public Class clsRMS_Process
                 If .TransactionType = eRMS_TransactionType.Signin Or .TransactionType = eRMS_TransactionType.SigninDescendant Then
                     strSQLCmd &= ", [SignoutID] = 0 " & vbNewLine
                 End If
-                If .TransactionType = eRMS_TransactionType.PutAway Or .TransactionType = eRMS_TransactionType.PutAwayProcess Or .TransactionType = eRMS_TransactionType.PutAwayDescendant Or .TransactionType = eRMS_TransactionType.PutAwayProcessDescendant Then
+                ' The putaway callers mark their descendants' pass by adding 100 to the type.
+                Dim eType As eRMS_TransactionType = .TransactionType Mod 100
+                If eType = eRMS_TransactionType.PutAway Or eType = eRMS_TransactionType.PutAwayProcess Or eType = eRMS_TransactionType.PutAwayDescendant Or eType = eRMS_TransactionType.PutAwayProcessDescendant Then
                     strSQLCmd &= ", [LocationID] = " & .LocationID & vbNewLine
                 End If
                 ' Signin and every putaway type release the record by setting ReservationID to 0.
                 ' All other types tie it to ParentResID, not to ReservationID.
-                If .TransactionType = eRMS_TransactionType.Signin Or .TransactionType = eRMS_TransactionType.SigninDescendant Or .TransactionType = eRMS_TransactionType.PutAway Or .TransactionType = eRMS_TransactionType.PutAwayProcess Or .TransactionType = eRMS_TransactionType.PutAwayDescendant Or .TransactionType = eRMS_TransactionType.PutAwayProcessDescendant Then
+                If .TransactionType = eRMS_TransactionType.Signin Or .TransactionType = eRMS_TransactionType.SigninDescendant Or eType = eRMS_TransactionType.PutAway Or eType = eRMS_TransactionType.PutAwayProcess Or eType = eRMS_TransactionType.PutAwayDescendant Or eType = eRMS_TransactionType.PutAwayProcessDescendant Then
                     strSQLCmd &= ", [ReservationID] = 0 " & vbNewLine
                 Else
                     strSQLCmd &= ", [ReservationID] = " & .ParentResID & vbNewLine
