@@ -83,6 +83,11 @@ Public Class RecordsStorageLaterJobsTests
             .ReservedByID = 4, .StatusID = typCriteria.lResStatusID_Active, ._IsParentReservation = True}, typCriteria, typConnection))
         Dim lParentResID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RMS_Reservations] WHERE [RecordID] = " & typBox.ID).Tables(0).Rows(0)(0))
         Dim lSignedOutID As Long = clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.SignedOut, typConnection)
+        typFile.ReservationID = lParentResID
+        Assert.True(clsRMS_Records.UpdateRMS_Records(typFile, typConnection))
+        ' A file picked under the reservation is fit to sign out from its own warehouse, not from another.
+        Assert.False(clsRMS_Process.CheckDescendantStatus(New cls_RMS_StatusUpdate With {.WarehouseID = 2, .ParentResID = lParentResID, .RecStatusID = lSignedOutID}, typConnection))
+        Assert.True(clsRMS_Process.CheckDescendantStatus(New cls_RMS_StatusUpdate With {.WarehouseID = 3, .ParentResID = lParentResID, .RecStatusID = lSignedOutID}, typConnection))
 
         Assert.True(clsRMS_Process.UpdateRMS_Records_Status(New cls_RMS_StatusUpdate With {.RecordID = typBox.ID, .ReservationID = lParentResID, .ParentResID = lParentResID,
             .WarehouseID = 2, .SignoutID = 4, .DueDate = Today.AddDays(3), .RecStatusID = lSignedOutID, .ResStatusID = typCriteria.lResStatusID_SignedOut,
