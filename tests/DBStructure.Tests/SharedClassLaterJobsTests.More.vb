@@ -289,4 +289,87 @@ Partial Public Class SharedClassLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProofOfDeliveryKeptAsAPdfIsShownWithThePdfIcon()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
+        Using bmpIcon As New Drawing.Bitmap(5, 3), stmIcon As New MemoryStream
+            bmpIcon.Save(stmIcon, Drawing.Imaging.ImageFormat.Png)
+            Assert.True(clsImages.InsertImages(New cls_Images With {.Name = "PDF_ICON", .ImageContent = stmIcon.ToArray, .Width = 5, .Height = 3, .Filename = "pdf.png"}, typConnection))
+        End Using
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [PODImageFilename]) VALUES ('CN000002', 'POD_CN000002_1.pdf')")
+
+        Dim typPOD As cls_POD = clsPOD.GetPODDetail(lConsignmentID, typConnection)
+        Assert.Equal("POD_CN000002_1.pdf", typPOD.PODImageFilename)
+        Assert.Equal("5x3", typPOD.PODImage.Width & "x" & typPOD.PODImage.Height)
+        Assert.Same(typPOD.PODImage, clsPOD.GetPDFIcon(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABatchCardsLabourIsCostedFromItsTimeCardsAtTheEmployeesRateWithTheWorkCentresOverhead()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTypeID As Long = TestDatabase.AddParam(typConnection, "EMPLOYEE_TYPE", "OPERATOR", 30)
+        Dim lEmployeeID As Long = Add(typConnection, "INSERT INTO [Employee] ([EmployeeNo], [Name], [Active], [EmployeeTypeID]) VALUES ('E07', 'Kim Lee', 1, @p0)", lTypeID)
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8, .OverheadPerc = 10}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        ' Eight normal hours, an hour and a half at time and a half, an hour at double time on batch card 9; another card's hour aside.
+        Assert.True(clsTimeCard.SaveMFG_TimeCard(New cls_MFG_TimeCard With {.EmployeeID = lEmployeeID, .WorkCentreID = typCentre.ID, .BatchCardID = 9, .TimeCardDate = #3/2/2027#, .NormalHours = 8, .TimeHalfHours = 1.5, .DoubleHours = 1}, typConnection))
+        Assert.True(clsTimeCard.SaveMFG_TimeCard(New cls_MFG_TimeCard With {.EmployeeID = lEmployeeID, .WorkCentreID = typCentre.ID, .BatchCardID = 10, .TimeCardDate = #3/3/2027#, .NormalHours = 1}, typConnection))
+
+        Assert.Equal(10.5D, clsTimeCard.GetBatchCardHours(9, typConnection))
+        Dim decLabour As Decimal = 0, decOverhead As Decimal = 0
+        Assert.True(clsTimeCard.SetTotalLabourCost(0, 9, decLabour, decOverhead, typConnection))
+        Assert.Equal(367.5D, decLabour)
+        Assert.Equal(36.75D, decOverhead)
+        Assert.Equal(8D, CDec(clsTimeCard.GetMFG_TimeCard(" WHERE [BatchCardID] = 9", typConnection).NormalHours))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASelectionsFieldIsAddedAndCorrectedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typSelection As New cls_SelectionHeader With {.ProgramsReference = "frmDebtorListing", .Code = "NSW", .Description = "NSW customers"}
+        Assert.True(clsSelectionHeader.InsertSelectionHeader(typSelection, typConnection))
+
+        Assert.True(clsSelectionDetail.InsertSelectionDetail(New cls_SelectionDetail With {.SelectionHeaderID = typSelection.ID, .ProgramsFieldName = "StateCode", .FieldDescription = "State", .SelectionType = "=", .Value1 = "NSW", .Active = 1}, typConnection))
+        Dim typField As cls_SelectionDetail = clsSelectionDetail.GetSelectionDetail(" WHERE [SelectionHeaderID] = " & typSelection.ID, typConnection)
+        typField.Value1 = "VIC"
+        Assert.True(clsSelectionDetail.UpdateSelectionDetail(typField, typConnection))
+
+        Assert.Equal("StateCode = VIC", String.Join(" ", From d In clsSelectionHeader.GetSelectionHeader(typSelection.ID, typConnection, True).SelectionDetails Select d.ProgramsFieldName & " " & d.SelectionType & " " & d.Value1))
+        Assert.Equal("VIC", clsSelectionDetail.GetSelectionDetail(typField.ID, typConnection).Value1)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheDaysSinceTheLastReconciliationPutTheShiftsStaffHoursOnTheBatchCardsCompleted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDay As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 6:00:00 AM#, .EndTime = #1/1/1900 2:00:00 PM#, .MondayFlag = DBConnector.YesNoType.Yes,
+                                          .TuesdayFlag = DBConnector.YesNoType.Yes, .WednesdayFlag = DBConnector.YesNoType.Yes, .ThursdayFlag = DBConnector.YesNoType.Yes,
+                                          .FridayFlag = DBConnector.YesNoType.Yes, .SaturdayFlag = DBConnector.YesNoType.Yes, .SundayFlag = DBConnector.YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typDay, typConnection))
+        typDay.ID = typConnection.dbcConnector.Identity
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        Add(typConnection, "INSERT INTO [MFG_WorkCentreShift] ([WorkCentreID], [ShiftID], [Preference]) VALUES (@p0, @p1, 1)", typCentre.ID, typDay.ID)
+        Dim lEmployeeID As Long = Add(typConnection, "INSERT INTO [Employee] ([EmployeeNo], [Name], [Active]) VALUES ('E07', 'Kim Lee', 1)")
+        ' Yesterday's day shift: Kim worked it and batch card 8 was completed in it. Time cards were last reconciled the day before.
+        Dim dtYesterday As Date = Today.AddDays(-1)
+        Add(typConnection, "INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WorkCentreID], [ShiftID], [CompletionDate], [ActualQty], [UOMID], [IsReversed], [ReverseCompletionID]) VALUES (8, 3, @p0, @p1, @p2, 50, 0, 0, 0)",
+            typCentre.ID, typDay.ID, dtYesterday.AddHours(11))
+        Dim lStaffID As Long = Add(typConnection, "INSERT INTO [FML_BatchCardStaff] ([WarehouseID], [WorkCentreID], [ShiftID], [BatchCardID], [ShiftStartDate]) VALUES (3, @p0, @p1, 0, @p2)", typCentre.ID, typDay.ID, dtYesterday.AddHours(6))
+        Add(typConnection, "INSERT INTO [FML_BatchCardStaffEmployee] ([BatchCardStaffID], [EmployeeID], [StartDateTime], [EndDateTime]) VALUES (@p0, @p1, @p2, @p3)", lStaffID, lEmployeeID, dtYesterday.AddHours(6), dtYesterday.AddHours(14))
+        Add(typConnection, "INSERT INTO [FML_TSTimeCardUpdate] ([WorkCentreID], [ShiftID], [ShiftStartDate], [TimeCardsUpdatedFlag]) VALUES (0, 0, @p0, 1)", Today.AddDays(-2))
+
+        Assert.True(clsTimeCard.ReconcileBatchCards(typConnection))
+
+        Dim typCard As cls_MFG_TimeCard = Assert.Single(clsTimeCard.GetMFG_TimeCards(" WHERE [EmployeeID] = " & lEmployeeID, typConnection))
+        Assert.Equal("8 8 " & dtYesterday.ToString("yyyy-MM-dd"), typCard.BatchCardID & " " & typCard.NormalHours & " " & typCard.TimeCardDate.ToString("yyyy-MM-dd"))
+        Dim dtbUpdates As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ShiftStartDate], [TimeCardsUpdatedFlag] FROM [FML_TSTimeCardUpdate] WHERE [WorkCentreID] = @p0", New Hashtable From {{"@p0", typCentre.ID}})
+        Assert.Equal(dtYesterday.AddHours(6), CDate(Assert.Single(dtbUpdates.Rows.Cast(Of DataRow))("ShiftStartDate")))
+        Assert.Equal(1, CInt(dtbUpdates.Rows(0)("TimeCardsUpdatedFlag")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
