@@ -3344,7 +3344,8 @@ CREATE TABLE [SalesOrderLine] (
     [UnitPrice] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [VolumeUOMID] INT NOT NULL DEFAULT 0,
     [VoucherID] INT NOT NULL DEFAULT 0,
-    [WarehouseID] INT NOT NULL DEFAULT 0
+    [WarehouseID] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [FMS_InvoiceHeader] (
@@ -13402,6 +13403,26 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
 GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
+-- Sync post-processing (clsSyncConfig.PostProcessSalesOrderLines): a warehouse's sales order commitments
+-- (WMS_ProdWH rows of principal -1, as clsSalesOrderLine commits them) set back to the sum of the SOHQuantity of
+-- its lines of open orders (entered to picked: CommittedQty) and of forecast orders (FcstCommittedQty).
+CREATE PROCEDURE [dbo].[CorrectSalesOrderWHCommitments] @WarehouseID INT
+AS
+BEGIN
+    UPDATE [WMS_ProdWH]
+    SET [CommittedQty] = ISNULL((SELECT SUM(SOL.[SOHQuantity]) FROM [SalesOrderLine] AS SOL
+                                INNER JOIN [SalesOrder] AS SO ON SO.[ID] = SOL.[SalesOrderID]
+                                INNER JOIN [Param] AS ST ON ST.[ID] = SO.[OperationalStatusID]
+                                WHERE SOL.[WarehouseID] = [WMS_ProdWH].[WarehouseID] AND SOL.[ProductID] = [WMS_ProdWH].[ProductID]
+                                  AND ST.[NumField1] IN (1, 2, 3, 4, 5)), 0),
+        [FcstCommittedQty] = ISNULL((SELECT SUM(SOL.[SOHQuantity]) FROM [SalesOrderLine] AS SOL
+                                    INNER JOIN [SalesOrder] AS SO ON SO.[ID] = SOL.[SalesOrderID]
+                                    INNER JOIN [Param] AS ST ON ST.[ID] = SO.[OperationalStatusID]
+                                    WHERE SOL.[WarehouseID] = [WMS_ProdWH].[WarehouseID] AND SOL.[ProductID] = [WMS_ProdWH].[ProductID]
+                                      AND ST.[NumField1] = 9), 0)
+    WHERE [WMS_ProdWH].[WarehouseID] = @WarehouseID AND [WMS_ProdWH].[PrincipalID] = -1
+END
+GO
 -- Company information (clsCompanyInfo): the one row of the company's names, addresses ([Address]),
 -- contacts, ABN, GST type and bank account that every printout reads.
 CREATE TABLE [CompanyInfo] (

@@ -2,58 +2,104 @@
 ''' One row of the PARAM table: a configurable list entry, found by its list name (Param) and its
 ''' Code, ID or enum value (NumField1). Each list gives its own meaning to the numbered text, number,
 ''' flag and date fields, which can also be read and set by number (TextField(3) is TextField3).
+''' The columns marked cls_Sync.Field are those a Param group's sync (cls_ParamSync) sends and writes.
 ''' </summary>
 <Serializable>
 Public Class cls_Param
     Public Property ID As Long
+    <cls_Sync.Field(Sync:=True)>
     Public Property Param As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property Code As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property Description As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property Value As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property Active As Integer = 1
+    <cls_Sync.Field(Sync:=True)>
     Public Property SortOrder As Integer
+    <cls_Sync.Field(Sync:=True)>
     Public Property Password As String = ""
     Public Property RowBackColour As Integer
     Public Property IsModified As Integer
     Public Property LastUpdated As Date
     Public Property UserID As Long
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField1 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField2 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField3 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField4 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField5 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField6 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField7 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField8 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField9 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField10 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField11 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField12 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField13 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField14 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property TextField15 As String = ""
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField1 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField2 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField3 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField4 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField5 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField6 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField7 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField8 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField9 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField10 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField11 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField12 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property NumField13 As Decimal
+    <cls_Sync.Field(Sync:=True)>
     Public Property FlagField1 As Integer
+    <cls_Sync.Field(Sync:=True)>
     Public Property FlagField2 As Integer
+    <cls_Sync.Field(Sync:=True)>
     Public Property FlagField3 As Integer
+    <cls_Sync.Field(Sync:=True)>
     Public Property FlagField4 As Integer
+    <cls_Sync.Field(Sync:=True)>
     Public Property FlagField5 As Integer
+    <cls_Sync.Field(Sync:=True)>
     Public Property DateField1 As Date
+    <cls_Sync.Field(Sync:=True)>
     Public Property DateField2 As Date
+    <cls_Sync.Field(Sync:=True)>
     Public Property DateField3 As Date
+    <cls_Sync.Field(Sync:=True)>
     Public Property DateField4 As Date
+    <cls_Sync.Field(Sync:=True)>
     Public Property DateField5 As Date
 
     ''' <summary>TextField1 to TextField15 by number; any other number raises an ArgumentOutOfRangeException.</summary>
