@@ -2237,7 +2237,8 @@ CREATE TABLE [Product] (
     [WeightTare] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [WeightLoading] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [IncludeSlipSheet] INT NOT NULL DEFAULT 0,
-    [ProductImage] VARBINARY(MAX) NULL
+    [ProductImage] VARBINARY(MAX) NULL,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [Product_ML] (
@@ -8201,7 +8202,9 @@ CREATE TABLE [WMS_StockDistribution] (
     [DocumentID] INT NOT NULL DEFAULT 0,
     [DocumentDate] DATETIME NULL,
     [DistributedAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [NeedsRedistributionFlag] INT NOT NULL DEFAULT 0
+    [NeedsRedistributionFlag] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID(),
+    [UpdateDateTimeOffset] DATETIMEOFFSET NULL
 )
 GO
 -- Storage charges and consolidated charges: headers, per-day details and summaries, the service charges made from them.

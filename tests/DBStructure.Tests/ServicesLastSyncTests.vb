@@ -113,4 +113,35 @@ Public Class ServicesLastSyncTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStockDistributionRowSyncsToASiteUnderTheSitesProductID()
+        Dim typServer = TestDatabase.Connect()
+        Dim gProduct As Guid = Guid.NewGuid
+        Exec(typServer, "INSERT INTO [Product] ([Code], [GUID]) VALUES ('P7', @p0)", gProduct.ToString)
+        Dim lServerProductID As Long = typServer.dbcConnector.Identity
+        Dim gRow As Guid = Guid.NewGuid
+        Exec(typServer, "INSERT INTO [WMS_StockDistribution] ([ProductID], [DocumentType], [DocumentID], [DocumentDate], [DistributedAmount], [NeedsRedistributionFlag], [GUID], [UpdateDateTimeOffset]) VALUES (@p0, @p1, 42, '2026-03-04', 30, 1, @p2, '2026-03-04 10:00:00 +10:00')",
+             lServerProductID, CInt(eStockDistributionType.PurchaseOrderInvoiced), gRow.ToString)
+        Dim gConfig As Guid = Guid.NewGuid
+        Dim typServerConfig = LoadSyncConfig(typServer, "DBStructure.cls_WMS_StockDistribution", gConfig)
+        ' The site holds the same product under another ID.
+        Dim typSite = TestDatabase.Connect()
+        Exec(typSite, "INSERT INTO [Product] ([Code]) VALUES ('P1')")
+        Exec(typSite, "INSERT INTO [Product] ([Code], [GUID]) VALUES ('P7', @p0)", gProduct.ToString)
+        Dim lSiteProductID As Long = typSite.dbcConnector.Identity
+        Dim typSiteConfig = LoadSyncConfig(typSite, "DBStructure.cls_WMS_StockDistribution", gConfig)
+
+        Dim typRead As icsSync.cls_Sync.SyncResult = New clsSync().GetDataToSync(typServer, typServerConfig, 10, Guid.Empty, New List(Of icsSync.cls_Sync.SyncFilter), Nothing)
+        Assert.True(typRead.IsSuccessful, typRead.Message)
+        Dim lstResults As List(Of icsSync.cls_Sync.SyncResult) = New clsSync().SyncUpdate(typSite, typRead.Data, typSiteConfig)
+
+        Assert.True(lstResults.Single.IsSuccessful, lstResults.Single.Message)
+        Dim typSiteRow As cls_WMS_StockDistribution = clsStockDistribution.GetWMS_StockDistributionList(" WHERE [DocumentID] = 42", typSite).Single
+        Assert.Equal({lSiteProductID, 42L}, {typSiteRow.ProductID, typSiteRow.DocumentID})
+        Assert.Equal({30.0, 1.0}, {typSiteRow.DistributedAmount, CDbl(typSiteRow.NeedsRedistributionFlag)})
+        Assert.Equal(New Date(2026, 3, 4), typSiteRow.DocumentDate)
+        Assert.Equal("", typServer.chlHandler.GetMessageHistory())
+        Assert.Equal("", typSite.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
