@@ -254,7 +254,7 @@ Public Class ReceivablesTests
     End Sub
 
     ''' <summary>The open March 2026 period and its BAS quarter, the parameters an invoice update reads, and a saved 110.00 invoice (10.00 GST) to a new debtor; returns the invoice.</summary>
-    Private Shared Function InvoiceToUpdate(ByVal typConnection As clsConnectionVars, ByRef typBASYear As cls_FMS_BAS_Year, ByRef lPeriodID As Long, ByRef lInvoiceDocTypeID As Long, ByRef lInvoiceTxnTypeID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader
+    Friend Shared Function InvoiceToUpdate(ByVal typConnection As clsConnectionVars, ByRef typBASYear As cls_FMS_BAS_Year, ByRef lPeriodID As Long, ByRef lInvoiceDocTypeID As Long, ByRef lInvoiceTxnTypeID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader
         typBASYear = TaxTests.AddBASQuarter(typConnection)
         lPeriodID = LedgerTests.AddOpenMarch(typConnection)
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
