@@ -106,4 +106,128 @@ Public Class FinanceLastJobsTests
         End Try
     End Sub
 
+    ''' <summary>Inserts one row with parameterised values and returns its ID.</summary>
+    Private Shared Function AddRow(ByVal typConnection As clsConnectionVars, ByVal sTable As String, ByVal sColumns As String, ParamArray oValues() As Object) As Long
+        Dim colParameters As New Hashtable
+        For i As Integer = 0 To oValues.Length - 1
+            colParameters.Add("@p" & i, oValues(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [" & sTable & "] (" & sColumns & ") VALUES (" & String.Join(", ", colParameters.Keys.Cast(Of String).OrderBy(Function(k) CInt(k.Substring(2)))) & ")", colParameters))
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    <Fact>
+    Public Sub UpdatedInvoiceIsPaidByTheDepositReceivedAgainstItsProForma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order ReceivablesTests adds them: clsInvoiceUpdate keeps their IDs for the process.
+        ' No receipt transaction type is added, so clsCashReceipt keeps none of this database's IDs.
+        Dim typBASYear As cls_FMS_BAS_Year = Nothing
+        Dim lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.InvoiceToUpdate(typConnection, typBASYear, lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID)
+        ' The receipts' number series is added after the invoice's was read, so the process's list is read again, as a setup screen does.
+        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
+        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
+        Dim lUnallocatedCashID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNCASH", eDocumentReferenceType.UnAllocatedCash)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
+        ' A deposit of 50.00 received against the pro-forma, still unallocated in the debtor's ledger.
+        Dim lDepositID As Long = AddRow(typConnection, "FMS_CashReceiptsHeader", "[ReceiptNo], [ReceiptDate], [CustomerID], [BankAccountID], [TotalAmount], [GLPeriodID], [StatusID], [ProFormaInvoiceID]",
+                                        "R0100", #3/5/2026#, lDebtorID, 1, 50, lPeriodID, lEnteredID, typInvoice.ID)
+        AddRow(typConnection, "FMS_DebtorTransaction", "[DocumentTypeID], [DocumentReferenceID], [DebtorID], [RecordDate], [TransactionAmount], [GLPeriodID], [OriginalAmount], [OpeningBalanceAmount], [ClosingBalanceAmount]",
+               lUnallocatedCashID, lDepositID, lDebtorID, #3/5/2026#, -50, lPeriodID, -50, 0, -50)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Debtor] SET [CurrentBalance] = -50 WHERE [ID] = @ID", New Hashtable From {{"@ID", lDebtorID}}))
+
+        Assert.True(clsInvoiceUpdate.GenerateInvoiceUpdate(New List(Of Long) From {typInvoice.ID}, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' A receipt of nothing moves the deposit onto the invoice.
+        Dim typAllocation As cls_FMS_CashReceiptsHeader = clsCashReceiptsHeader.GetFMS_CashReceiptsHeader(" WHERE [ID] <> " & lDepositID, typConnection)
+        Assert.Equal(clsInvoiceHeader.GetFMS_InvoiceHeader(typInvoice.ID, typConnection).InvoiceNo, typAllocation.PaymentReference)
+        Assert.Equal(0D, CDec(typAllocation.TotalAmount))
+        Assert.Equal(lPeriodID, typAllocation.GLPeriodID)
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocRefTypeID], [DocRefID], [AmountPaid] FROM [FMS_CashReceiptsLines] WHERE [CashReceiptsHeaderID] = @ID ORDER BY [ID]", New Hashtable From {{"@ID", typAllocation.ID}})
+        Assert.Equal({lDepositID, typInvoice.ID}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("DocRefID"))).ToArray())
+        Assert.Equal({-50D, 50D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("AmountPaid"))).ToArray())
+        ' The deposit is used up, the invoice is left owing 60.00, and so is the debtor.
+        Const sClosing As String = "SELECT [ClosingBalanceAmount] FROM [FMS_DebtorTransaction] WHERE [DocumentTypeID] = @Type AND [DocumentReferenceID] = @ID ORDER BY [ID] DESC"
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataTable(sClosing, New Hashtable From {{"@Type", lUnallocatedCashID}, {"@ID", lDepositID}}).Rows(0)(0)))
+        Assert.Equal(60D, CDec(typConnection.dbcConnector.GetDataTable(sClosing, New Hashtable From {{"@Type", lInvoiceDocTypeID}, {"@ID", typInvoice.ID}}).Rows(0)(0)))
+        Assert.Equal(60.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Contains("clsInvoiceUpdate_18", Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)))
+    End Sub
+
+    <Fact>
+    Public Sub CommittedReceiptWithWithholdingTaxEntersItInTheThaiTaxDetail()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order ReceivablesTests adds them: clsCashReceipt keeps their IDs for the process.
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Const lPeriodID As Long = 3
+        Dim lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
+        Dim lWTaxID As Long = AddParam(typConnection, "TAX", "WT3", 3)
+        ' The customer pays 107.00 and withholds 3% of the 100.00 service.
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 107, .PaymentReference = "EFT 43", .ExchangeRate = 1,
+            ._IsWithholdingTax = DBConnector.YesNoType.Yes, ._CustomerCode = "D001", ._CustomerName = "Acme Stores"}
+        typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 107, .WithholdingTaxAmount = 3,
+                              ._DebtorID = lDebtorID, ._OpeningBalance = 110, ._OriginalAmount = 110, ._OriginalDate = #3/10/2026#, ._DueDate = #4/9/2026#}}
+        typReceipt.WithholdingTax.Add(New cls_FMS_WithholdingTax With {.TaxID = lWTaxID, .TaxRate = 3, .WTAmount = 3, .PaymentAmount = 100, .InvoiceID = typInvoice.ID})
+
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceipt.GetSQL_InsertCashReceipt(typReceipt, True, lPeriodID, typConnection)))
+
+        Dim lReceiptID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CashReceiptsHeader]").Rows(0)("ID"))
+        Dim typTax As cls_ThaiTax_Detail = clsThaiTax_Detail.GetThaiTax_Detail(" WHERE [DocID] = " & lReceiptID, typConnection)
+        Assert.Equal(2, typTax.TaxCategory)
+        Assert.Equal(lWTaxID, typTax.TaxCodeID)
+        Assert.Equal(lReceiptDocTypeID, typTax.DocTypeID)
+        Assert.Equal(lPeriodID, typTax.GLPeriodID)
+        ' Withheld from a customer's payment, the amounts are negative.
+        Assert.Equal(-100.0, typTax.GrossAmount)
+        Assert.Equal(-3.0, typTax.TaxAmount)
+        Assert.Equal(-97.0, typTax.NetAmount)
+        Assert.Equal("D001", typTax.RefCode)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [ThaiTax_Detail]").Rows(0)(0)))
+        ' The withholding settles the rest of the invoice.
+        Assert.Equal(0.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledPromptPaymentMarksItsTaxDetailCancelled()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        ' The parameters in the order PromptPaymentTests adds them: the payment and cheque statuses and clsThaiTax_Detail's document types are kept for the process.
+        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
+        Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
+        AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", lGSTID, enumParameterStatus.psACTIVE)
+        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
+        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
+        Dim lCancelledID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lChequeID As Long
+        Dim typPayment As cls_FMS_PromptPayment = PromptPaymentTests.NewPayment(typConnection, lChequeID)
+        typPayment.StatusID = lEnteredID
+        typPayment.Lines(0).BASCategoryID = lGSTID
+        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "PPAY", eDocumentReferenceType.PromptPayment)
+        AddParam(typConnection, "ICS_SYSTEM_MODULE", "WTAX", ICS_Enums.enumICSModules.WithholdingTax, 1)
+        Try
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.WithholdingTax, typConnection, True))
+            Assert.True(clsPromptPayment.InsertFMS_PromptPayment(typPayment, typConnection), typConnection.chlHandler.GetMessageHistory())
+            Dim typTax As cls_ThaiTax_Detail = clsThaiTax_Detail.GetThaiTax_Detail(" WHERE [DocTypeID] = " & lDocTypeID & " AND [DocID] = " & typPayment.ID, typConnection)
+            Assert.Equal(CLng(eThaiTaxStatus.Normal), CLng(typTax.Status))
+
+            ' Never distributed, the payment is cancelled outright and its tax detail with it.
+            Assert.True(clsPromptPayment.CancelPayment(typPayment.ID, Nothing, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Assert.Equal(lCancelledID, clsPromptPayment.GetFMS_PromptPayment(typPayment.ID, typConnection).StatusID)
+            typTax = clsThaiTax_Detail.GetThaiTax_Detail(typTax.ID, typConnection)
+            Assert.Equal(CLng(eThaiTaxStatus.Cancelled), CLng(typTax.Status))
+            Assert.Equal(DBConnector.YesNoType.No, typTax.Claimable)
+            Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [ThaiTax_Detail]").Rows(0)(0)))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearModules()
+        End Try
+    End Sub
+
 End Class
