@@ -166,7 +166,7 @@ Public Class FinanceLastJobsTests
         Const lPeriodID As Long = 3
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
-        Dim lWTaxID As Long = AddParam(typConnection, "TAX", "WT3", 3)
+        Dim lWTaxID As Long = AddParam(typConnection, "WITHHOLDING_TAX", "WHT3", 3)
         ' The customer pays 107.00 and withholds 3% of the 100.00 service.
         Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 107, .PaymentReference = "EFT 43", .ExchangeRate = 1,
             ._IsWithholdingTax = DBConnector.YesNoType.Yes, ._CustomerCode = "D001", ._CustomerName = "Acme Stores"}
@@ -227,6 +227,59 @@ Public Class FinanceLastJobsTests
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             ClearModules()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CommittedSupplierPaymentWithWithholdingTaxEntersItInTheThaiTaxDetailWithItsForm()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        Try
+            ' The parameters in the order DistributionTests adds them: clsCreditorPayment keeps their IDs for the process.
+            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+            AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
+            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
+            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
+            Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
+            AddParam(typConnection, "JOURNAL_TYPE", "MASS", eJournalType.Mass_Transactions_Journal)
+            AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
+            Dim lCreditorID As Long
+            Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
+            ' The form's number series is added after the invoice's was read, so the process's list is read again, as a setup screen does.
+            AddAutoNumber(typConnection, "WITHHOLDINGTAXFORM", "FMS_WithholdingTaxForm", "WTFormNumber", "WT")
+            clsParamVar.Reset(typConnection, "AUTO_NUMBER")
+            Dim lTaxID As Long = AddParam(typConnection, "WITHHOLDING_TAX", "WHT3", 3)
+            Dim lIndividualID As Long = AddParam(typConnection, "CREDITOR_TYPE", "PERSON", 1, 1)
+            Dim lPNDID As Long = AddParam(typConnection, "WTAX_PNDTYPE", "PND3", ePNDType.None)
+            Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Creditor] SET [CreditorTypeID] = @TypeID, [ABN] = '3100500123456' WHERE [ID] = @ID", New Hashtable From {{"@TypeID", lIndividualID}, {"@ID", lCreditorID}}))
+            ' The supplier is paid 107.00, and 3% of the 100.00 service is withheld.
+            Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/25/2026#, .CreditorID = lCreditorID, .TotalAmount = 107, .PaymentReference = "EFT 8", .ExchangeRate = 1,
+                ._IsWithholdingTax = DBConnector.YesNoType.Yes}
+            typPayment.WithholdingTaxForm = New cls_FMS_WithholdingTaxForm With {.RefType = eWTReferenceType.Creditor_Payment, .PNDTypeID = lPNDID, .TaxID = "3100500123456", ._AutoWTFormNumber = DBConnector.YesNoType.Yes}
+            typPayment.WithholdingTax.Add(New cls_FMS_WithholdingTax With {.RefType = eWTReferenceType.Creditor_Payment, .TaxID = lTaxID, .TaxRate = 3, .WTAmount = 3, .PaymentAmount = 100, .InvoiceID = typInvoice.ID})
+            typPayment.Details = {New cls_FMS_CreditorPaymentsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 107, .WithholdingTaxAmount = 3,
+                                  ._OpeningBalance = 110, ._ClosingBalance = 0, ._OriginalAmount = 110, ._OriginalDate = #3/5/2026#, ._DueDate = #4/4/2026#}}
+
+            Dim lPaymentID As Long = clsCreditorPayment.InsertCreditorPayment(typPayment, True, lPeriodID, typConnection)
+
+            Assert.True(lPaymentID > 0, typConnection.chlHandler.GetMessageHistory())
+            Dim typTax As cls_ThaiTax_Detail = clsThaiTax_Detail.GetThaiTax_Detail(" WHERE [DocID] = " & lPaymentID, typConnection)
+            Assert.Equal(2, typTax.TaxCategory)
+            Assert.Equal(lTaxID, typTax.TaxCodeID)
+            Assert.Equal(lPaymentDocTypeID, typTax.DocTypeID)
+            Assert.Equal(lPeriodID, typTax.GLPeriodID)
+            ' Withheld from a payment to a supplier, the amounts keep their sign.
+            Assert.Equal(100.0, typTax.GrossAmount)
+            Assert.Equal(3.0, typTax.TaxAmount)
+            Assert.Equal(97.0, typTax.NetAmount)
+            Assert.Equal("C001", typTax.RefCode)
+            Assert.Equal("3100500123456", typTax.TaxIDCode)
+            Assert.Equal(DBConnector.YesNoType.Yes, typTax.Individual)
+            Assert.Equal("WT0001", CStr(typConnection.dbcConnector.GetDataTable("SELECT [WTFormNumber] FROM [FMS_WithholdingTaxForm] WHERE [RefID] = @ID", New Hashtable From {{"@ID", lPaymentID}}).Rows(0)(0)))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
         End Try
     End Sub
 
