@@ -8437,6 +8437,7 @@ RETURN (
       AND (@AisleFrom = 0 OR Bin.[Aisle] >= @AisleFrom)
       AND (@AisleTo = 0 OR Bin.[Aisle] <= @AisleTo)
       AND (@FinishedStock <> 1 OR [Product].[MakeItem] = 0)
+      AND (@FinishedStock <> 2 OR [Product].[MakeItem] = 1)
 )
 GO
 CREATE FUNCTION dbo.GetProductsNeededUntilDate (@WarehouseID INT, @UntilDate DATETIME)

@@ -88,4 +88,138 @@ Public Class WarehouseLastJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnSsccBarcodeNumberCarriesItsCheckDigitAndTheNextFollowsOnWithoutIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "BARCODE_NUMBER", "BarcodeNumber", "Barcode", "0093000")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [FlagField1] = 1 WHERE [Param] = 'AUTO_NUMBER' AND [Code] = 'BARCODE_NUMBER'"))
+
+        ' The GS1 check digit: weights 3,1,3,... from the right, then up to the next ten.
+        Assert.Equal("009300000017", clsBarCodeNumber.GenerateBarcodeNumber(typConnection))
+        Assert.Equal("009300000024", clsBarCodeNumber.GenerateBarcodeNumber(typConnection))
+        ' The published GS1 example SSCC 1 0614141 123456789 has check digit 7.
+        Assert.Equal(7, clsBarCodeNumber.GetSSCCCheckDigit("10614141123456789", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABarcodeDefinitionEditedKeepsItsNewSizeAndFont()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typInfo As New cls_BarCodeInfo With {.Code = clsBarCodeInfoName.BinLabel, .Name = "Bin label", .Width = 60, .Height = 20, .Font = "Arial", .FontSize = 8}
+        Assert.True(clsBarCodeInfo.InsertBarCodeInfo(typInfo, typConnection))
+        typInfo = clsBarCodeInfo.GetBarCodeInfo(" WHERE [Code] = 'BIN_LABEL'", typConnection)
+        typInfo.Name = "Large bin label"
+        typInfo.Width = 90
+        typInfo.Font = "Courier New"
+
+        Assert.True(clsBarCodeInfo.UpdateBarCodeInfo(typInfo, typConnection))
+
+        Dim typRead As cls_BarCodeInfo = clsBarCodeInfo.GetBarCodeInfo(typInfo.ID, typConnection)
+        Assert.Equal("Large bin label", typRead.Name)
+        Assert.Equal(90D, typRead.Width)
+        Assert.Equal(20D, typRead.Height)
+        Assert.Equal("Courier New", typRead.Font)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASnapshotsSummaryLineIsFoundByItsSnapshotAndBinAndZeroWhenNoneFits()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lSummaryID As Long
+        With typConnection.dbcConnector
+            For Each lBinID As Long In {3, 4}
+                Assert.True(.ExecSQL("INSERT INTO [WMS_StockSnapshotSummary] ([StockSnapshotID], [BinLocationID], [SOHQuantity]) VALUES (9, @BinID, 5)", New Hashtable From {{"@BinID", lBinID}}))
+            Next
+            lSummaryID = .Identity
+        End With
+
+        Assert.Equal(lSummaryID, clsStockSnapshot.GetSnapshotSummaryID(" WHERE StockSnapshotID = 9 AND BinLocationID = 4", typConnection))
+        Assert.Equal(0L, clsStockSnapshot.GetSnapshotSummaryID(" WHERE StockSnapshotID = 8", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheStoragePeriodIsTheIntervalAndFrequencyTheStoragePreferencesSetAndAWeekWhenNoneIsSet()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim iInterval As EnumIntervalType
+        Dim iFrequency As Integer
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "STORAGE", 0)
+        clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
+
+        clsStockSnapshot.GetStorageFrequencySettings(New clsDefaultValueVar(typConnection, "STORAGE"), iInterval, iFrequency, typConnection)
+        Assert.Equal(EnumIntervalType.Week, iInterval)
+        Assert.Equal(1, iFrequency)
+
+        For Each sField As String In {"STORAGE_INTERVAL", "STORAGE_FREQUENCY"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', @Code, @Code, @GroupID, 1)", New Hashtable From {{"@Code", sField}, {"@GroupID", lGroupID}}))
+        Next
+        Dim lMonthID As Long = TestDatabase.AddParam(typConnection, "INTERVAL", "MONTH", EnumIntervalType.Month)
+        clsParamVar.Reset(typConnection, "INTERVAL")
+        Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "STORAGE_INTERVAL", .DefaultID = lMonthID}, typConnection))
+        Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "STORAGE_FREQUENCY", .DefaultID = 2}, typConnection))
+
+        clsStockSnapshot.GetStorageFrequencySettings(New clsDefaultValueVar(typConnection, "STORAGE"), iInterval, iFrequency, typConnection)
+        Assert.Equal(EnumIntervalType.Month, iInterval)
+        Assert.Equal(2, iFrequency)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FinishedStockAddedToAStocktakeThatLeftItOutComesOnPage999AndIsHeld()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = StockCountTests.SeedStatuses(typConnection)
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
+        Dim lFinishedBinID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [MakeItem], [ProductGroupID]) SELECT 'DOOR', 'Door', 1, [ProductGroupID] FROM [Product] WHERE [ID] = @ProductID", New Hashtable From {{"@ProductID", lIDs(2)}}))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 4)", New Hashtable From {{"@ProductID", .Identity}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
+            lFinishedBinID = .Identity
+        End With
+        Dim typStocktake As New cls_Stocktake With {.Description = "Month end", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .ExcludeFinishedStock = 1, .DateCreated = Now}
+        Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StocktakeLine] WHERE [StocktakeID] = " & typStocktake.ID).Tables(0).Rows.Count)
+
+        Dim typAdd As New cls_Stocktake With {.WarehouseID = lIDs(0), ._AddFinStockToStocktake = True, ._ExistEOMStocktakeID = typStocktake.ID}
+        ' The caller owns the transaction.
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsStocktake.AddFinProductsToStocktake(typAdd, False, False, False, typConnection, True))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Dim dtLines As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [WHBatchBinID], [PageNo], [LineNo], [SOHQty] FROM [StocktakeLine] WHERE [StocktakeID] = " & typStocktake.ID & " ORDER BY [LineNo]").Tables(0)
+        Assert.Equal(2, dtLines.Rows.Count)
+        Assert.Equal(lFinishedBinID, CLng(dtLines.Rows(1)("WHBatchBinID")))
+        Assert.Equal("999 2 4", CInt(dtLines.Rows(1)("PageNo")) & " " & CInt(dtLines.Rows(1)("LineNo")) & " " & CDec(dtLines.Rows(1)("SOHQty")))
+        Dim typRead As cls_Stocktake = clsStocktake.GetStocktake(typStocktake.ID, False, typConnection)
+        Assert.Equal(0, typRead.ExcludeFinishedStock)
+        Assert.Equal(1, CInt(typRead.IsFullWarehouseStocktake))
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lFinishedBinID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsSalesUnitItsInventoryLinkAndAPrincipalsStockProductsAreLookedUp()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs(3) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('C1', 'Client')"))
+            lIDs(0) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([CustomerID], [Active]) VALUES (@CustomerID, 1)", New Hashtable From {{"@CustomerID", lIDs(0)}}))
+            lIDs(1) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [CustomerID], [Sales_UOMID]) VALUES ('STORED', 'Stored', @CustomerID, 12)", New Hashtable From {{"@CustomerID", lIDs(0)}}))
+            lIDs(2) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [WMSProductID]) VALUES ('SOLD', 'Sold', @WMSProductID)", New Hashtable From {{"@WMSProductID", lIDs(2)}}))
+            lIDs(3) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([CustomerID], [Active]) VALUES (0, 1)"))
+        End With
+
+        Assert.Equal(12L, clsProduct.GetProductSales_UOMID(lIDs(2), typConnection))
+        Assert.Equal(0L, clsProduct.GetProductSales_UOMID(0, typConnection))
+        Assert.True(clsProduct.IsWMSProductLinkedToIMS(lIDs(2), typConnection))
+        Assert.False(clsProduct.IsWMSProductLinkedToIMS(lIDs(3), typConnection))
+        Assert.True(clsProduct.DoesPrincipalHaveInventoryProducts(lIDs(1), typConnection))
+        Assert.False(clsProduct.DoesPrincipalHaveInventoryProducts(typConnection.dbcConnector.Identity, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
