@@ -1,7 +1,7 @@
 ''' <summary>Transport jobs of round five's last pass: a consignment's open depot planning rows for a manifest, and a pre-delivery confirmation on a manifest that moves the dates and is then deleted.</summary>
 Public Class TransportLastJobsTests
 
-    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
+    Friend Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable
         For i As Integer = 0 To oValues.Length - 1
             colParameters.Add("@p" & i, oValues(i))
@@ -10,7 +10,7 @@ Public Class TransportLastJobsTests
         Return typConnection.dbcConnector.Identity()
     End Function
 
-    Private Shared Function Rows(typConnection As clsConnectionVars, sSQL As String) As String
+    Friend Shared Function Rows(typConnection As clsConnectionVars, sSQL As String) As String
         Dim dtbRows As DataTable = typConnection.dbcConnector.GetDataTable(sSQL)
         Assert.True(dtbRows IsNot Nothing, sSQL & " " & typConnection.dbcConnector.GetErrorException()?.Message)
         Return String.Join(";", dtbRows.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
