@@ -3195,7 +3195,9 @@ CREATE TABLE [PurchaseOrder] (
     [AllowReceiptByCarton] INT NOT NULL DEFAULT 0,
     [TotalCartons] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [ActualReceiptDate] DATETIME NULL,
-    [AssignedToID] INT NOT NULL DEFAULT 0
+    [AssignedToID] INT NOT NULL DEFAULT 0,
+    [PostProcessed] INT NOT NULL DEFAULT 0,
+    [UpdateDateTimeOffset] DATETIMEOFFSET NULL
 )
 GO
 -- Stock orders (clsStockOrder): stock a principal sends into a warehouse, each order header assigned to
@@ -3753,7 +3755,8 @@ CREATE TABLE [PurchaseOrderLine] (
     [DiscountAmount] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [DiscountPerc] DECIMAL(18,6) NOT NULL DEFAULT 0,
     [DiscountedUnitCost] DECIMAL(18,6) NOT NULL DEFAULT 0,
-    [WarehouseStockOnHand] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [WarehouseStockOnHand] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [PurchaseOrderBatchDetail] (
@@ -13425,6 +13428,34 @@ BEGIN
                                     WHERE SOL.[WarehouseID] = [WMS_ProdWH].[WarehouseID] AND SOL.[ProductID] = [WMS_ProdWH].[ProductID]
                                       AND ST.[NumField1] = 9), 0)
     WHERE [WMS_ProdWH].[WarehouseID] = @WarehouseID AND [WMS_ProdWH].[PrincipalID] = -1
+END
+GO
+-- Sync post-processing (clsSyncConfig.PostProcessPurchaseOrderLines): a warehouse's on-order quantities (WMS_ProdWH,
+-- per principal and product, as clsPurchaseOrderLine adds them) set back to the outstanding SOHQtyOrdered less
+-- SOHQtyReceived of its open purchase orders (entered, created, authorised): stock transfers (type 10) as
+-- InTransitQty, the others as OnOrderQty; forecast orders as FcstOnOrderQty.
+CREATE PROCEDURE [dbo].[CorrectWHOnOrderQuantities] @WarehouseID INT
+AS
+BEGIN
+    UPDATE [WMS_ProdWH]
+    SET [OnOrderQty] = ISNULL((SELECT SUM(POL.[SOHQtyOrdered] - POL.[SOHQtyReceived]) FROM [PurchaseOrderLine] AS POL
+                              INNER JOIN [PurchaseOrder] AS PO ON PO.[ID] = POL.[PurchaseOrderID]
+                              INNER JOIN [Param] AS ST ON ST.[ID] = PO.[StatusID]
+                              LEFT JOIN [Param] AS OT ON OT.[ID] = PO.[OrderTypeID]
+                              WHERE PO.[WarehouseID] = [WMS_ProdWH].[WarehouseID] AND PO.[PrincipalID] = [WMS_ProdWH].[PrincipalID]
+                                AND POL.[ProductID] = [WMS_ProdWH].[ProductID] AND ST.[NumField1] IN (1, 4, 6) AND ISNULL(OT.[NumField1], 0) <> 10), 0),
+        [InTransitQty] = ISNULL((SELECT SUM(POL.[SOHQtyOrdered] - POL.[SOHQtyReceived]) FROM [PurchaseOrderLine] AS POL
+                                INNER JOIN [PurchaseOrder] AS PO ON PO.[ID] = POL.[PurchaseOrderID]
+                                INNER JOIN [Param] AS ST ON ST.[ID] = PO.[StatusID]
+                                INNER JOIN [Param] AS OT ON OT.[ID] = PO.[OrderTypeID]
+                                WHERE PO.[WarehouseID] = [WMS_ProdWH].[WarehouseID] AND PO.[PrincipalID] = [WMS_ProdWH].[PrincipalID]
+                                  AND POL.[ProductID] = [WMS_ProdWH].[ProductID] AND ST.[NumField1] IN (1, 4, 6) AND OT.[NumField1] = 10), 0),
+        [FcstOnOrderQty] = ISNULL((SELECT SUM(POL.[SOHQtyOrdered] - POL.[SOHQtyReceived]) FROM [PurchaseOrderLine] AS POL
+                                  INNER JOIN [PurchaseOrder] AS PO ON PO.[ID] = POL.[PurchaseOrderID]
+                                  INNER JOIN [Param] AS ST ON ST.[ID] = PO.[StatusID]
+                                  WHERE PO.[WarehouseID] = [WMS_ProdWH].[WarehouseID] AND PO.[PrincipalID] = [WMS_ProdWH].[PrincipalID]
+                                    AND POL.[ProductID] = [WMS_ProdWH].[ProductID] AND ST.[NumField1] = 5), 0)
+    WHERE [WMS_ProdWH].[WarehouseID] = @WarehouseID
 END
 GO
 -- Company information (clsCompanyInfo): the one row of the company's names, addresses ([Address]),
