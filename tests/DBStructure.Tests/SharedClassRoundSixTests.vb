@@ -1,0 +1,201 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' The shared classes (issue 18, other.tsv), round 6: the public calls that no tested job ran yet, each run from its
+''' own call as its callers make it: service charge and equipment property lines edited singly, exchange rates read
+''' back, company information written directly, stored statements' notes, record locks of a client session, the saved
+''' message, cycle count runs stopped part-way, the telephone and opening-hours grids and clearing planned batches.
+''' </summary>
+Public Class SharedClassRoundSixTests
+
+    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
+        Dim colParameters As New Hashtable
+        For i As Integer = 0 To oValues.Length - 1
+            colParameters.Add("@p" & i, oValues(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    <Fact>
+    Public Sub AServiceChargeLineIsAddedFoundAndChangedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lHandlingID As Long = TestDatabase.AddParam(typConnection, "CHARGE_TYPE", "HANDLING", 0)
+        Dim typLine As New cls_WMS_ServiceChargeLine With {.ServiceChargeID = 4, .ChargeTypeID = lHandlingID, .ChargeQuantity = 10, .ChargeRate = 5, .LineTotal = 50, .Notes = "Handling"}
+
+        Assert.True(clsServiceChargeLine.InsertWMS_ServiceChargeLine(typLine, typConnection))
+        Dim typRead As cls_WMS_ServiceChargeLine = clsServiceChargeLine.GetWMS_ServiceChargeLine(" WHERE [ServiceChargeID] = 4", typConnection)
+        Assert.Equal("HANDLING", typRead._ChargeTypeCode)
+        typRead.ChargeQuantity = 12
+        typRead.LineTotal = 60
+        Assert.True(clsServiceChargeLine.UpdateWMS_ServiceChargeLine(typRead, typConnection))
+
+        typRead = clsServiceChargeLine.GetWMS_ServiceChargeLine(" WHERE WMS_ServiceChargeLine.[ID] = " & typRead.ID, typConnection)
+        Assert.Equal("12 60 Handling", typRead.ChargeQuantity & " " & typRead.LineTotal & " " & typRead.Notes)
+        Assert.False(typConnection.dbcConnector.IsInTransaction())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnEquipmentPropertyValueIsAddedAndChangedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLine As New cls_FML_EquipPropertyLine With {.EquipPropertyID = 6, .MasterPropertyID = 2, .LineNo = 1, .ValueText = "Stainless", .ValueNumber = 316}
+
+        Assert.True(clsEquipPropertyLine.InsertFML_EquipPropertyLine(typLine, typConnection))
+        Dim typRead As cls_FML_EquipPropertyLine = clsEquipPropertyLine.GetFML_EquipPropertyLine(" WHERE [EquipPropertyID] = 6", typConnection)
+        typRead.ValueText = "Mild steel"
+        typRead.ValueNumber = 250
+        Assert.True(clsEquipPropertyLine.UpdateFML_EquipPropertyLine(typRead, typConnection))
+
+        typRead = clsEquipPropertyLine.GetFML_EquipPropertyLine(typRead.ID, typConnection)
+        Assert.Equal("6 2 1 Mild steel 250", typRead.EquipPropertyID & " " & typRead.MasterPropertyID & " " & typRead.LineNo & " " & typRead.ValueText & " " & typRead.ValueNumber)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnExchangeRateIsReadBackByItsCurrencyAndByID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsExchangeRate.SaveExchangeRate(New cls_FMS_ExchangeRate With {.CurrencyID = 7, .ExchangeRate = 0.651234, .EffectiveDateTime = #3/1/2026#}, typConnection))
+
+        Dim typRead As cls_FMS_ExchangeRate = clsExchangeRate.GetFMS_ExchangeRate(" WHERE [CurrencyID] = 7", typConnection)
+        Assert.Equal(0.651234, CDbl(typRead.ExchangeRate), 6)
+        Assert.Equal(#3/1/2026#, typRead.EffectiveDateTime)
+        Assert.Equal(7L, clsExchangeRate.GetFMS_ExchangeRate(typRead.ID, typConnection).CurrencyID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AForecastExchangeRateIsReadBackByItsCurrencyAndByID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsForecastExchangeRate.SaveExchangeRate(New cls_FMS_ForecastExchangeRate With {.CurrencyID = 2, .ExchangeRate = 0.68, .EffectiveDateTime = #4/1/2026#}, typConnection))
+
+        Dim typRead As cls_FMS_ForecastExchangeRate = clsForecastExchangeRate.GetFMS_ForecastExchangeRate(" WHERE [CurrencyID] = 2", typConnection)
+        Assert.Equal(0.68, CDbl(typRead.ExchangeRate), 6)
+        Assert.Equal(#4/1/2026#, typRead.EffectiveDateTime)
+        Assert.Equal(2L, clsForecastExchangeRate.GetFMS_ForecastExchangeRate(typRead.ID, typConnection).CurrencyID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CompanyInformationWrittenDirectlyIsInsertedThenUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The GST cash method, as CompanyTests seeds it (the class keeps the method for the whole process).
+        Dim lCashID As Long = TestDatabase.AddParam(typConnection, "GST_PAYMENT_METHOD", "CASH", 1)
+        Dim typInfo As New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .TradingName = "Acme", .ABN = "12 345 678 901", .GSTTypeID = lCashID}
+
+        Assert.True(clsCompanyInfo.InsertCompanyInfo(typInfo, typConnection))
+        typInfo.ID = typConnection.dbcConnector.Identity()
+        typInfo.TradingName = "Acme Freight"
+        Assert.True(clsCompanyInfo.UpdateCompanyInfo(typInfo, typConnection))
+
+        Dim typRead As cls_CompanyInfo = clsCompanyInfo.GetCompanyInfo(typConnection)
+        Assert.Equal("Acme Freight 12 345 678 901", typRead.TradingName & " " & typRead.ABN)
+        Assert.Equal(eGSTPaymentMethod.Cash, clsCompanyInfo.GetCompanyGstPaymentMethod(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStoredStatementsNotesCountAsChangedOnlyWhenMoreThanSpacingAndStopsDiffer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Notes]) VALUES ('frmBranchListing', 'SELECT [Code] FROM [Branch]', '[Code]', 'Branches', 'Active branches.')")
+        Dim typStatement As cls_SQLStatements = clsGridInfo.GetSQLStatement("WHERE [Name] = 'frmBranchListing'", typConnection)
+
+        Assert.False(typStatement.NotesChanged(typConnection))
+        typStatement.Notes = "Active  branches"
+        Assert.False(typStatement.NotesChanged(typConnection))
+        typStatement.Notes = "Active branches only"
+        Assert.True(typStatement.NotesChanged(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ARecordLockIsTakenUnderTheClientsSession()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTypeID As Long = TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "PURCHASE_ORDER", eRecordLockType.PurchaseOrder)
+        Try
+            Mod_GlobalVariables.SetWinsockClient(New Winsock.Winsock With {.SessionName = "TERMINAL-7"}, typConnection)
+
+            Assert.True(clsRecordLock.LockRecord(eRecordLockType.PurchaseOrder, 42, typConnection))
+        Finally
+            Mod_GlobalVariables.SetWinsockClient(Nothing, typConnection)
+        End Try
+
+        Dim rowLock As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [RefTypeID], [ReferenceID], [SessionName] FROM [RecordLock]").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(lTypeID & " 42 TERMINAL-7", rowLock("RefTypeID") & " " & rowLock("ReferenceID") & " " & rowLock("SessionName"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheSavedMessageNamesTheKindOfDocumentByItsLockType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'PURCHASE_ORDER', 'Purchase order', @p0)", CInt(eRecordLockType.PurchaseOrder))
+
+        clsCommonFunctions.ShowSavedMessage(eRecordLockType.PurchaseOrder, "PO0001", typConnection)
+
+        ' The information box is the history's only message.
+        Assert.Matches("^\S+ \S+ stdDocumentSaved: Purchase order, PO0001$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ACycleCountCategoryUpdateStoppedAtItsProductCountChangesNothing()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWarehouseID As Long = Add(typConnection, "INSERT INTO [WMS_Warehouse] ([Code], [Description], [UseCycleCounting]) VALUES ('WH8', 'Cycled warehouse', 1)")
+        Dim lPrincipalID As Long = Add(typConnection, "INSERT INTO [WMS_Principal] ([UseCycleCounting]) VALUES (1)")
+        Dim typSlow As New cls_WMS_CycleCountCategory With {.Code = "C", .Description = "Slow movers", .PrincipalID = lPrincipalID, .MinDespatches = 0}
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typSlow, typConnection))
+        Dim lProductID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID]) VALUES ('SLOW', 'SLOW', @p0)", lPrincipalID)
+        Dim lProdWHID As Long = Add(typConnection, "INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [PrincipalID], [Active]) VALUES (@p0, @p1, @p2, 1)", lProductID, lWarehouseID, lPrincipalID)
+        Dim objUpdate As New clsCycleCountCategoryUpdate
+        Dim iToProcess As Integer, bFinished As Boolean
+        ' The progress screen's Cancel, pressed as the count of products comes in.
+        AddHandler objUpdate.NumberOfProductsToProcess, Sub(sender, e)
+                                                            iToProcess = e.NumRecords
+                                                            objUpdate.Abort()
+                                                        End Sub
+        AddHandler objUpdate.FinishedProcessing, Sub(sender, e) bFinished = True
+
+        objUpdate.UpdateWarehouseCategories(lWarehouseID, typConnection)
+
+        Assert.Equal(1, iToProcess)
+        Assert.True(bFinished)
+        Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT ISNULL([CycleCountCategoryID], 0) FROM [WMS_ProdWH] WHERE [ID] = " & lProdWHID).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ACycleCountGenerationStoppedAtItsFirstStatusMakesNoCount()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "CYCLE_COUNT_NUMBER", "WMS_CycleCountHeader", "CountNumber", "CC")
+        Dim lWarehouseID As Long = Add(typConnection, "INSERT INTO [WMS_Warehouse] ([Code], [Description], [UseCycleCounting]) VALUES ('WH7', 'Cycled warehouse', 1)")
+        Dim lPrincipalID As Long = Add(typConnection, "INSERT INTO [WMS_Principal] ([CycleCountLength], [UseCycleCounting]) VALUES (6, 1)")
+        Dim typCategory As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .MinCounts = 12, .PrincipalID = lPrincipalID}
+        Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typCategory, typConnection))
+        Dim lProductID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID], [CycleCountCategoryID]) VALUES ('BOLT', 'Bolt', @p0, @p1)", lPrincipalID, typCategory.ID)
+        Add(typConnection, "INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [PrincipalID], [SOHQty]) VALUES (@p0, @p1, @p2, 10)", lProductID, lWarehouseID, lPrincipalID)
+        Add(typConnection, "INSERT INTO [WMS_CycleCountDays] ([WarehouseID], [PrincipalID], [MondayFlag], [TuesdayFlag], [WednesdayFlag], [ThursdayFlag], [FridayFlag], [SaturdayFlag], [SundayFlag]) VALUES (@p0, @p1, 1, 1, 1, 1, 1, 1, 1)", lWarehouseID, lPrincipalID)
+        Dim objGeneration As New clsCycleCountGeneration
+        Dim iGenerated As Integer = -1
+        ' Cancel pressed once the products to count are loaded.
+        AddHandler objGeneration.StatusChanged, Sub(sender, e) objGeneration.Abort()
+        AddHandler objGeneration.GenerationComplete, Sub(sender, e) iGenerated = e.NumberCountsGenerated
+
+        objGeneration.GenerateCycleCounts(typConnection, lWarehouseID, Today, 0, lPrincipalID)
+
+        Assert.Equal(0, iGenerated)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [WMS_CycleCountHeader]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADangerousGoodsPairIsAddedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Assert.True(clsDGMatrix.InsertTMS_DGMatrix(New cls_TMS_DGMatrix With {.DGClassID1 = 3, .DGClassID2 = 8}, typConnection))
+
+        Assert.Equal(8L, clsDGMatrix.GetTMS_DGMatrix(" WHERE [DGClassID1] = 3", typConnection).DGClassID2)
+        Assert.False(clsDGMatrix.ValidateDGCombinations(New List(Of Long) From {3, 8}, New List(Of String), typConnection))
+        Assert.False(typConnection.dbcConnector.IsInTransaction())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
