@@ -198,4 +198,86 @@ Public Class SharedClassRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APartysTelephoneGridIsListedAndASecondDefaultNumberRefused()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPhoneID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "PHONE", 0, 0)
+        Dim lFaxID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "FAX", 0, 1)
+        For Each typPhone In {New cls_Telephone With {.TelephoneTypeID = lPhoneID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0001", .IsDefault = 1},
+                              New cls_Telephone With {.TelephoneTypeID = lPhoneID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0002"},
+                              New cls_Telephone With {.TelephoneTypeID = lFaxID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0009", .IsDefault = 1}}
+            Assert.True(typConnection.dbcConnector.ExecSQL(clsTelephone.GetSQL_SaveTelephone(typPhone, typConnection)))
+        Next
+        Dim objPhones As New clsTelephone
+        Using frmCreditor As New Form
+            Dim grdPhones As New ICSGrid.StdGrid
+            frmCreditor.Controls.Add(grdPhones)
+            frmCreditor.Show()
+            objPhones.SetTableStyle(grdPhones, typConnection)
+            clsTelephone.SetGrid(grdPhones, ReferenceType.CREDITOR, 5, typConnection)
+            Dim typPhones() As cls_Telephone = Nothing
+
+            ' One default telephone and one default fax pass.
+            Assert.True(objPhones.Populate_Telephone(grdPhones, typPhones, typConnection))
+            Assert.Equal({"PHONE 02 9000 0001", "PHONE 02 9000 0002", "FAX 02 9000 0009"}, typPhones.Select(Function(t) t._TelephoneTypeCode & " " & t.TelephoneNo).ToArray())
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+            ' The user ticks the second telephone as the default too.
+            CType(grdPhones.DataSource, DataSet).Tables(0).Rows(1)("IsDefault") = 1
+            Assert.False(objPhones.Populate_Telephone(grdPhones, typPhones, typConnection))
+        End Using
+        Assert.Matches("^\S+ \S+ Telephone_1$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReceiversOpeningHoursGridPassesAndAMissingClosingTimeIsRefused()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lMondayID As Long = TestDatabase.AddParam(typConnection, "DAYOFWEEK", "MON", 2)
+        Assert.True(clsOpenTimes.InsertOpenTimes(New cls_OpenTimes With {.Type = ReferenceType.SENDERRECEIVER, .SenderReceiverID = 15, .StartDayID = lMondayID, .EndDayID = lMondayID,
+                                                                         .StartTime = #8:00:00 AM#, .EndTime = #5:00:00 PM#, .Description = "Weekday"}, typConnection))
+        Using frmReceiver As New Form
+            Dim grdHours As New ICSGrid.StdGrid
+            frmReceiver.Controls.Add(grdHours)
+            frmReceiver.Show()
+            clsOpenTimes.SetTableStyle(grdHours, typConnection)
+            clsOpenTimes.SetGrid(grdHours, ReferenceType.SENDERRECEIVER, 15, typConnection)
+            Dim dtsHours As DataSet = CType(grdHours.DataSource, DataSet)
+
+            Assert.Equal(1, dtsHours.Tables(0).Rows.Count)
+            Assert.True(clsOpenTimes.ValidateGrid(dtsHours, typConnection))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+            ' The closing time is cleared.
+            dtsHours.Tables(0).Rows(0)("EndTime") = DBNull.Value
+            Assert.False(clsOpenTimes.ValidateGrid(dtsHours, typConnection))
+        End Using
+        Assert.Matches("^\S+ \S+ clsOpenTimes_3$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PlannedBatchesSelectedInTheListingAreClearedFromTheSchedule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lCardID As Long = PlanningTests.SeedCardOnWorkCentre(typConnection, 500D, lWorkCentreID, lShiftID)
+        Dim lPlanID As Long = Add(typConnection, "INSERT INTO [FML_BatchCardPlan] ([BatchPlanHeaderID], [DependencyDepth], [BatchCardID], [WarehouseID], [TopMostMasterBatchID], [WorkCentreID], [ShiftID], [BatchDateTime], [ShiftStartDate], [DurationHours], [Quantity], [UOMID]) VALUES (0, 0, @p0, 3, 0, @p1, @p2, @p3, @p3, 5, 500, 0)",
+            lCardID, lWorkCentreID, lShiftID, #1/4/2027 8:00:00 AM#)
+        Dim dtvListing As DataView = typConnection.dbcConnector.GetDataView("SELECT P.[ID] AS [BatchCardPlanID], P.[BatchCardID], P.[TopMostMasterBatchID], BC.[WarehouseID], BC.[FormulaID], BC.[ProductID], 0 AS [FMWorkCentreID], BC.[StatusID] FROM [FML_BatchCardPlan] AS P INNER JOIN [FML_BatchCard] AS BC ON BC.[ID] = P.[BatchCardID]")
+        Using frmPlanning As New Form
+            typConnection.chlHandler.ApplicationObject = frmPlanning
+            Dim grdListing As New ICSGrid.DBGrid With {.DataSource = dtvListing}
+            frmPlanning.Controls.Add(grdListing)
+            frmPlanning.Show()
+            grdListing.Select(0)
+            Dim typMove As New clsPlanMoveScheduledItems.clsBatchesToMove(eBatchSchedulingContents.MoveExistingPlans, typConnection)
+
+            Assert.True(typMove.AddSelectedRowsToBatchDetails(grdListing, typConnection))
+            Assert.Equal(lPlanID.ToString, typMove.GetBatchCardPlanQuery(True, False, typConnection))
+            ' The planner confirms the clearing (the box's default answer).
+            Assert.True(typMove.ClearSchedules(typConnection))
+        End Using
+
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FML_BatchCardPlan]").Rows.Count)
+        Assert.Matches("^\S+ \S+ clsPlanMoveScheduledItems_18$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
