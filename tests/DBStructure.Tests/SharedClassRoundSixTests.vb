@@ -280,4 +280,33 @@ Public Class SharedClassRoundSixTests
         Assert.Matches("^\S+ \S+ clsPlanMoveScheduledItems_18$", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AConsignmentsCreatedSmsIsQueuedOnceForItsPickupAndWithdrawnAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' SMS installed, read in as the calling program does when it starts; the process-wide list is cleared after.
+        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "SMS", ICS_Enums.enumICSModules.SMS, 1)
+        ' The pending status carries its number in both fields: the queueing reads NumField1, the withdrawal Value.
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOG_STATUS', 'PENDING', 'Pending', @p0, @p0)", CInt(EnumEmailLogStatus.Pending))
+        Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedSender', @p0, '', 0, 0, 0, 0, 0, '', 'Sender')",
+                                       "SELECT [SenderTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
+        Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1)", EnumEmailAndExportType.Consignment_Created_Alert, lStatementID.ToString)
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
+        Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .Message = "Your pickup is booked"}, typConnection))
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [SenderTelephoneNo]) VALUES ('CN000001', '0400 000 001')")
+        Try
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.SMS, typConnection, True))
+
+            ' Saved twice with a manual pickup: one alert waits for the sender.
+            Assert.True(clsSendSMS.CreateConsignmentCreatedSMSLog(typConnection, lConsignmentID, clsSendSMS.e_SMSOption.PickupSMS, False))
+            Assert.True(clsSendSMS.CreateConsignmentCreatedSMSLog(typConnection, lConsignmentID, clsSendSMS.e_SMSOption.PickupSMS, False))
+            Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [SMSLog] WHERE [DocumentID] = " & lConsignmentID & " AND [DocumentID_2] = 1").Rows.Count)
+            ' Then switched to an automatic pickup: the waiting alert goes.
+            Assert.True(clsSendSMS.RemoveConsignmentCreatedSMSLog(typConnection, lConsignmentID, clsSendSMS.e_SMSOption.PickupSMS, False))
+            Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [SMSLog]").Rows.Count)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            GetType(clsModulesInstalled).GetField("_hstModulesInstalled", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
 End Class
