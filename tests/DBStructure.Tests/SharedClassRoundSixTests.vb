@@ -309,4 +309,23 @@ Public Class SharedClassRoundSixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AProgramInATransferFolderIsRunToItsEnd()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(sFolder)
+        Try
+            Dim sProgram As String = IO.Path.Combine(sFolder, "export.sh")
+            IO.File.WriteAllText(sProgram, "#!/bin/sh" & vbLf & "echo done > """ & IO.Path.Combine(sFolder, "ran.txt") & """" & vbLf)
+            Diagnostics.Process.Start("chmod", "+x """ & sProgram & """").WaitForExit()
+
+            Assert.True(clsDTFile.ExecuteFile(typConnection, New cls_DT_Action With {.TargetDirectory = sFolder, .TargetFile = "export.sh"}))
+
+            Assert.Equal("done", IO.File.ReadAllText(IO.Path.Combine(sFolder, "ran.txt")).Trim())
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            IO.Directory.Delete(sFolder, True)
+        End Try
+    End Sub
+
 End Class
