@@ -328,4 +328,37 @@ Public Class SharedClassRoundSixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AListingsSubtotalRowsArePaintedInTheirSystemColour()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('ICS_SYSTEM_COLOUR', 'SUBTOTAL_ROWS', 'Subtotal rows', '#FF0000')")
+        Dim dtbListing As New DataTable("Listing")
+        dtbListing.Columns.Add("Debtor", GetType(String))
+        dtbListing.Columns.Add("ColourCode", GetType(Integer))
+        dtbListing.Rows.Add("ACME", 0)
+        dtbListing.Rows.Add("ACME total", CInt(clsAddSubtotalsToDataView.enumRowName.SubTotalRows))
+        Using frmListing As New Form With {.Width = 300, .Height = 200}
+            Dim grdListing As New ICSGrid.DBGrid With {.Dock = DockStyle.Fill}
+            Dim tsListing As New DataGridTableStyle With {.MappingName = "Listing"}
+            tsListing.GridColumnStyles.Add(New ICSGrid.DataGridTextColumn With {.MappingName = "Debtor", .HeaderText = "Debtor", .Width = 150})
+            grdListing.TableStyles.Add(tsListing)
+            grdListing.DataSource = New DataView(dtbListing)
+            frmListing.Controls.Add(grdListing)
+            frmListing.Show()
+
+            clsAddSubtotalsToDataView.ColourSubTotalRows(grdListing, "SUBTOTAL_ROWS", clsAddSubtotalsToDataView.enumRowName.SubTotalRows, typConnection)
+
+            Using bmpGrid As New Drawing.Bitmap(grdListing.Width, grdListing.Height)
+                grdListing.DrawToBitmap(bmpGrid, New Drawing.Rectangle(0, 0, grdListing.Width, grdListing.Height))
+                Dim fnBack = Function(iRow As Integer) As Integer
+                                 Dim rctCell As Drawing.Rectangle = grdListing.GetCellBounds(iRow, 0)
+                                 Return bmpGrid.GetPixel(rctCell.Right - 3, rctCell.Top + rctCell.Height \ 2).ToArgb()
+                             End Function
+                Assert.Equal(Drawing.Color.Red.ToArgb(), fnBack(1))
+                Assert.NotEqual(Drawing.Color.Red.ToArgb(), fnBack(0))
+            End Using
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
