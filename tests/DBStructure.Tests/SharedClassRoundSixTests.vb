@@ -361,4 +361,19 @@ Public Class SharedClassRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APutAwayLineIsAddedAndItsPickedQuantityChangedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lBoltID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('BOLT', 'Bolt')")
+
+        Assert.True(clsPutAwayLine.InsertWMS_PutAwayLine(New cls_WMS_PutAwayLine With {.PutAwayID = 9, .ProductID = lBoltID, .StockQty = 36}, typConnection))
+        Dim typLine As cls_WMS_PutAwayLine = clsPutAwayLine.Populate_WMS_PutAwayLine(clsPutAwayLine.GetPutAwayLines(9, typConnection), typConnection)
+        typLine.PickedQty = 24
+        Assert.True(clsPutAwayLine.UpdateWMS_PutAwayLine(typLine, typConnection))
+
+        typLine = clsPutAwayLine.Populate_WMS_PutAwayLine(clsPutAwayLine.GetPutAwayLines(9, typConnection), typConnection)
+        Assert.Equal(lBoltID & " 36 24", typLine.ProductID & " " & typLine.StockQty & " " & typLine.PickedQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
