@@ -117,12 +117,26 @@ Public Class clsManageParameters
     End Function
 
     ''' <summary>
-    ''' The rows of one list as table 0 of a new DataSet; sCondition is a further RowFilter on the
-    ''' PARAM columns (for example "FlagField1 = 1"). Sorted by Code when asked, otherwise by ID.
+    ''' The rows of one list as table 0 of a new DataSet; sCondition is a further WHERE clause on the
+    ''' PARAM table (for example "FlagField1 = 1", or one with a subquery over PARAM), which the
+    ''' database evaluates. Sorted by Code when asked, otherwise by ID.
     ''' </summary>
     Public Function GetParamDataset(ByVal sParamName As String, Optional ByVal bActiveOnly As Boolean = True, Optional ByVal bIncludeSorting As Boolean = False, Optional ByVal sCondition As String = "") As DataSet
         Try
-            Dim dv As DataView = ListView(sParamName, bActiveOnly, If(sCondition, "").Trim(), If(bIncludeSorting, "Code", "ID"))
+            Dim sFilter As String = If(sCondition, "").Trim()
+            If sFilter <> "" Then
+                Dim tblIDs As DataTable = CentralHandler.DatabaseObject.GetDataTable("SELECT [ID] FROM [Param] WHERE " & sFilter)
+                If tblIDs Is Nothing Then
+                    Report("GetParamDataset", "PARAM could not be read: " & ErrorText(CentralHandler.DatabaseObject))
+                    Return Nothing
+                End If
+                sFilter = "[ID] IN (0"
+                For Each rowID As DataRow In tblIDs.Rows
+                    sFilter &= "," & CLng(rowID(0))
+                Next
+                sFilter &= ")"
+            End If
+            Dim dv As DataView = ListView(sParamName, bActiveOnly, sFilter, If(bIncludeSorting, "Code", "ID"))
             If dv Is Nothing Then Return Nothing
             Dim ds As New DataSet
             ds.Tables.Add(dv.ToTable("Table"))

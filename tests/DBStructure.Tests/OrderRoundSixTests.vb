@@ -1,0 +1,109 @@
+Imports DBConnector
+
+''' <summary>Orders of round 6: a service code found through its pricing code, a sales order auto-picked onto a bulk slip, made products' batches cancelled with their order and sorted by the date wanted, on the stand-in database.</summary>
+Public Class OrderRoundSixTests
+
+    ''' <summary>The messages kept by the handler, without their time stamps.</summary>
+    Private Shared Function Messages(ByVal typConnection As clsConnectionVars) As String()
+        Return typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Substring(20)).ToArray
+    End Function
+
+    ''' <summary>A Param row with its number fields; returns its ID.</summary>
+    Private Shared Function AddParamRow(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal sNumFields As String, ByVal sValues As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Active]" & sNumFields & ") VALUES (@Param, @Code, @Code, 1" & sValues & ")",
+                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    <Fact>
+    Public Sub ServiceCodeIsFoundThroughThePricingCodeOfTheMatchingValue()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' SERVICE_CODE (NumField5) -> its pricing code (NumField10) -> the row whose NumField1 is the value asked for.
+        Dim lMatchID As Long = AddParamRow(typConnection, "PRICING_CODE_TYPE", "PALLET", ", [NumField1]", ", 907")
+        Dim lOtherID As Long = AddParamRow(typConnection, "PRICING_CODE_TYPE", "CARTON", ", [NumField1]", ", 908")
+        Dim lPricingID As Long = AddParamRow(typConnection, "PRICING_CODE", "PAL", ", [NumField10]", ", " & lMatchID)
+        Dim lOtherPricingID As Long = AddParamRow(typConnection, "PRICING_CODE", "CTN", ", [NumField10]", ", " & lOtherID)
+        AddParamRow(typConnection, "SERVICE_CODE", "CTNFEE", ", [NumField2], [NumField3], [NumField4], [NumField5]", ", 1, 2, 3, " & lOtherPricingID)
+        Dim lServiceID As Long = AddParamRow(typConnection, "SERVICE_CODE", "PALFEE", ", [NumField2], [NumField3], [NumField4], [NumField5]", ", 6, 7, 8, " & lPricingID)
+
+        Dim typCharge As cls_CustomerOrderExtraCharges = clsCustomerOrderExtraCharges.GetExtraChargeServiceCode(907, typConnection)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(lServiceID, typCharge.ChargeID)
+        Assert.Equal("PALFEE", typCharge._ChargeCode)
+        Assert.Equal(lPricingID, typCharge._PricingCodeID)
+        Assert.Equal({6L, 7L, 8L}, {typCharge._ServiceCodeTypeID, typCharge.ProductGroupID, typCharge.ChargeUOMID})
+        Assert.Equal(0L, clsCustomerOrderExtraCharges.GetExtraChargeServiceCode(909, typConnection).ChargeID)
+    End Sub
+
+    <Fact>
+    Public Sub SalesOrderIsAutoPickedFromItsBinOntoTheBulkSlip()
+        Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        Dim lOrderID As Long = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5).ID
+        ' The status rows hold their number in Value too (as PURCHASE_ORDER_STATUS's do): the pick looks Picked up by it.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [Value] = CAST([NumField1] AS INT) WHERE [Param] = 'SALES_ORDER_PHYSICAL_STATUS'"))
+        clsParamVar.Reset(typConnection)
+        Dim bSkip As Boolean
+
+        Assert.True(New clsSalesOrderBulkSlip().AutoPickOrder(clsSalesOrder.GetSalesOrder(lOrderID, typConnection), 9, False, False, bSkip, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.False(bSkip)
+        Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrder(lOrderID, typConnection, True)
+        Assert.Equal(clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Picked, typConnection), typRead.OperationalStatusID)
+        Assert.Equal(9L, typRead.BulkPickSlipID)
+        Dim rowDetail As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [ProdWHBatchBinID], [SOHQtyShipped] FROM [SalesOrderBatchDetail]").Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(lBatchBinID, CLng(rowDetail("ProdWHBatchBinID")))
+        Assert.Equal(60D, CDec(rowDetail("SOHQtyShipped")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SalesOrderShortOfStockIsSkippedWhenPartialPicksAreNotAllowed()
+        Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 30, lCartonID, lBatchBinID)
+        Dim lOrderID As Long = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5).ID
+        Dim bSkip As Boolean
+
+        Assert.True(New clsSalesOrderBulkSlip().AutoPickOrder(clsSalesOrder.GetSalesOrder(lOrderID, typConnection), 9, False, False, bSkip, False, typConnection))
+
+        Assert.True(bSkip)
+        Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrder(lOrderID, typConnection, True)
+        Assert.Equal(clsSalesOrderPhysicalStatusVariables.GetStatusID(eSalesOrdPhysicalStatus.Entered, typConnection), typRead.OperationalStatusID)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [SalesOrderBatchDetail]").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CancelledOrdersMadeProductCancelsTheMasterBatchMadeForItsLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
+        typMaster.SalesOrderLineID = 77
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [MakeItem] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", typMaster.ProductID}}))
+        Dim typOrder As New cls_SalesOrder With {.SalesOrderLines = {New cls_SalesOrderLine With {.ID = 77, .ProductID = typMaster.ProductID, .QtyOrdered = 300},
+                                                                    New cls_SalesOrderLine With {.ID = 78, .ProductID = lResin, .QtyOrdered = 5}}}
+
+        Assert.True(clsSalesOrderMakeProduct.CancelAssocMasterBatches(typOrder, typConnection))
+
+        ' The user is asked about the batch by its number and answers Yes.
+        Assert.Equal({"frmSalesOrder_97: " & typMaster.BatchNumber}, Messages(typConnection))
+        Assert.Equal(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Cancelled, ManageParameters.ReturnTypes.NumField1), clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection, False).StatusID)
+    End Sub
+
+    <Fact>
+    Public Sub MadeProductsAreTakenLatestWantedFirst()
+        Dim lstLines As New List(Of clsSalesOrderMakeProduct.cls_MakeOrderLine) From {
+            New clsSalesOrderMakeProduct.cls_MakeOrderLine With {.ProductCode = "A", .DateWanted = #3/1/2027#},
+            New clsSalesOrderMakeProduct.cls_MakeOrderLine With {.ProductCode = "B", .DateWanted = #3/5/2027#},
+            New clsSalesOrderMakeProduct.cls_MakeOrderLine With {.ProductCode = "C", .DateWanted = #3/3/2027#}}
+
+        lstLines.Sort()
+
+        Assert.Equal({"B", "C", "A"}, lstLines.Select(Function(l) l.ProductCode).ToArray)
+    End Sub
+
+End Class
