@@ -106,4 +106,67 @@ Public Class OrderRoundSixTests
         Assert.Equal({"B", "C", "A"}, lstLines.Select(Function(l) l.ProductCode).ToArray)
     End Sub
 
+    <Fact>
+    Public Sub ScreenItemsRenamedAreSavedUnderTheirNewNamesWithTheirChangedAttribute()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each kv In {New KeyValuePair(Of String, ePOSAttributeReference)("POSGroup", ePOSAttributeReference.POS_Group), New KeyValuePair(Of String, ePOSAttributeReference)("POSProduct", ePOSAttributeReference.POS_Product),
+                        New KeyValuePair(Of String, ePOSAttributeReference)("POSTextbox", ePOSAttributeReference.POS_Textbox), New KeyValuePair(Of String, ePOSAttributeReference)("POSImage", ePOSAttributeReference.POS_Image),
+                        New KeyValuePair(Of String, ePOSAttributeReference)("POSGrid", ePOSAttributeReference.POS_Grid), New KeyValuePair(Of String, ePOSAttributeReference)("POSTreeList", ePOSAttributeReference.POS_TreeList)}
+            TestDatabase.AddParam(typConnection, "POS_ATTRIBUTE_REFERENCE", kv.Key, CInt(kv.Value))
+        Next
+        Dim typGroup As New cls_POSGroup(typConnection) With {.Name = "Till", .Description = "Till keys", .POSScreenID = 3}
+        Dim typOtherGroup As New cls_POSGroup(typConnection) With {.Name = "Deli", .Description = "Deli keys", .POSScreenID = 3}
+        typGroup.Save()
+        typOtherGroup.Save()
+        Dim typGrid As New cls_POSGrid(typConnection) With {.POSGroupID = typGroup.ID, .Name = "grdLines", .Description = "Lines", .SQLStatementName = "grdPOSLines"}
+        Dim typImage As New cls_POSImage(typConnection) With {.POSGroupID = typGroup.ID, .Name = "imgLogo", .Description = "Logo"}
+        Dim typTextbox As New cls_POSTextbox(typConnection) With {.POSGroupID = typGroup.ID, .Name = "txtBarcode", .Description = "Barcode"}
+        Dim typTreeList As New cls_POSTreeList(typConnection) With {.POSGroupID = typGroup.ID, .Name = "tlProducts", .Description = "Products"}
+        Dim typProduct As New cls_POSProduct(typConnection) With {.ProductID = 31, .Name = "Bread", .Description = "White loaf", .SQLFilter = ""}
+        typTextbox.UpdateAttribute("Width", "120", 0)
+        For Each typItem As Object In {typGrid, typImage, typTextbox, typTreeList, typProduct}
+            typItem.Save()
+        Next
+        Dim typLink As New cls_POSProductGroup(typConnection) With {.POSGroupID = typGroup.ID, .POSProductID = typProduct.ID}
+        typLink.SaveObject()
+
+        For Each typItem As Object In {typGroup, typGrid, typImage, typTextbox, typTreeList, typProduct}
+            typItem.Name = typItem.Name & "2"
+            typItem.Save()
+        Next
+        typTextbox.UpdateAttribute("Width", "200", 0)
+        typTextbox.Save()
+        typLink.POSGroupID = typOtherGroup.ID
+        typLink.SaveObject()
+
+        Assert.Equal("Till2", clsPOSGroup.GetPOSGroup(typGroup.ID, typConnection).Name)
+        Assert.Equal("grdLines2", clsPOSGrid.GetPOSGrid(typGrid.ID, typConnection).Name)
+        Assert.Equal("imgLogo2", clsPOSImage.GetPOSImage(typImage.ID, typConnection).Name)
+        Assert.Equal("txtBarcode2", clsPOSTextbox.GetPOSTextbox(typTextbox.ID, typConnection).Name)
+        Assert.Equal("tlProducts2", clsPOSTreeList.GetPOSTreeList(typTreeList.ID, typConnection).Name)
+        Assert.Equal("Bread2", clsPOSProduct.GetPOSProduct(typProduct.ID, typConnection).Name)
+        Assert.Equal("200", clsPOSAttribute.GetPOSAttributes("WHERE ReferenceID = " & typTextbox.ID & " AND ReferenceTypeID = " & typTextbox.ReferenceTypeID, typConnection).Single().AttributeValue)
+        Assert.Equal(typOtherGroup.ID, clsPOSProductGroup.GetPOSProductGroup(typLink.ID, typConnection).POSGroupID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ClickFunctionsOfAControlAreResequencedAndOneRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsPOSClickFunction.SavePOSClickFunctions(40, 3, typConnection, New List(Of cls_POSClickFunction) From {
+            New cls_POSClickFunction With {.Sequence = 1, .ClickFunction = "OpenDrawer", .ApplyToObject = "", .State = ePOSObjectState.Insert},
+            New cls_POSClickFunction With {.Sequence = 2, .ClickFunction = "PrintReceipt", .ApplyToObject = "", .State = ePOSObjectState.Insert},
+            New cls_POSClickFunction With {.Sequence = 3, .ClickFunction = "Beep", .ApplyToObject = "", .State = ePOSObjectState.Insert}}))
+        Dim lstRead As List(Of cls_POSClickFunction) = clsPOSClickFunction.GetPOSClickFunctionList(" WHERE [ReferenceID] = 40 ORDER BY [Sequence]", typConnection)
+        lstRead(0).Sequence = 5
+        lstRead(0).State = ePOSObjectState.Update
+        lstRead(1).State = ePOSObjectState.Delete
+
+        Assert.True(clsPOSClickFunction.SavePOSClickFunctions(40, 3, typConnection, lstRead))
+
+        Assert.Equal({"Beep", "OpenDrawer"}, clsPOSClickFunction.GetPOSClickFunctionList(" WHERE [ReferenceID] = 40 ORDER BY [Sequence]", typConnection).Select(Function(f) f.ClickFunction).ToArray())
+        Assert.Equal(5, CInt(clsPOSClickFunction.GetPOSClickFunction(lstRead(0).ID, typConnection).Sequence))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
