@@ -169,4 +169,65 @@ Public Class OrderRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub OrderChargesKeptOneByOneAreReadBackChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        ' The sales order's, the quote's and the template's charges, each inserted, repriced and read back by its ID.
+        Dim arrSaves As (Insert As Func(Of cls_SalesOrderExtraCharge, clsConnectionVars, Boolean), Update As Func(Of cls_SalesOrderExtraCharge, clsConnectionVars, Boolean), Read As Func(Of Long, clsConnectionVars, cls_SalesOrderExtraCharge))() = {
+            (AddressOf clsSalesOrderExtraCharge.InsertSalesOrderExtraCharge, AddressOf clsSalesOrderExtraCharge.UpdateSalesOrderExtraCharge, AddressOf clsSalesOrderExtraCharge.GetSalesOrderExtraCharge),
+            (AddressOf clsSalesOrderExtraCharge_Quote.InsertSalesOrderExtraCharge, AddressOf clsSalesOrderExtraCharge_Quote.UpdateSalesOrderExtraCharge, AddressOf clsSalesOrderExtraCharge_Quote.GetSalesOrderExtraCharge),
+            (AddressOf clsSalesOrderExtraCharge_Template.InsertSalesOrderExtraCharge, AddressOf clsSalesOrderExtraCharge_Template.UpdateSalesOrderExtraCharge, AddressOf clsSalesOrderExtraCharge_Template.GetSalesOrderExtraCharge)}
+        For Each typSave In arrSaves
+            Dim typCharge As New cls_SalesOrderExtraCharge With {.SalesOrderID = 5, .ChargeID = 3, .ChargeTotal = 9}
+            Assert.True(typSave.Insert(typCharge, typConnection))
+            typCharge.ID = dbc.Identity
+            typCharge.ChargeTotal = 12
+            Assert.True(typSave.Update(typCharge, typConnection))
+            Dim typRead As cls_SalesOrderExtraCharge = typSave.Read(typCharge.ID, typConnection)
+            Assert.Equal({5L, 3L}, {typRead.SalesOrderID, typRead.ChargeID})
+            Assert.Equal(12D, typRead.ChargeTotal)
+        Next
+        ' The customer order's charge the same way.
+        Dim typOrderCharge As New cls_CustomerOrderExtraCharges With {.CustomerOrderID = 6, .ChargeID = 3, .ChargeQuantity = 1, .ChargeTotal = 9}
+        Assert.True(clsCustomerOrderExtraCharges.InsertCustomerOrderExtraCharges(typOrderCharge, typConnection))
+        typOrderCharge.ID = dbc.Identity
+        typOrderCharge.ChargeTotal = 12
+        Assert.True(clsCustomerOrderExtraCharges.UpdateCustomerOrderExtraCharges(typOrderCharge, typConnection))
+        Assert.Equal(12D, clsCustomerOrderExtraCharges.GetCustomerOrderExtraCharges(typOrderCharge.ID, typConnection).ChargeTotal)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderLinePackageAndChangeKeptOneByOneAreReadBackChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code]) VALUES ('BREAD')"))
+        Dim typLine As New cls_CustomerOrderLine With {.CustomerOrderID = 6, .LineNumber = "1", .ProductID = dbc.Identity, .QtyOrdered = 5}
+        Assert.True(clsCustomerOrderLine.InsertCustomerOrderLine(typLine, typConnection))
+        typLine.ID = dbc.Identity
+        typLine.QtyOrdered = 7
+        Assert.True(clsCustomerOrderLine.UpdateCustomerOrderLine(typLine, typConnection))
+        Dim typReadLine As cls_CustomerOrderLine = clsCustomerOrderLine.GetCustomerOrderLine(typLine.ID, typConnection)
+        Assert.Equal({6L, typLine.ProductID}, {typReadLine.CustomerOrderID, typReadLine.ProductID})
+        Assert.Equal(7D, typReadLine.QtyOrdered)
+
+        Dim typPackage As New cls_CustomerOrderPackage With {.CustomerOrderID = 6, .PackageID = 40}
+        Assert.True(clsCustomerOrderPackage.InsertCustomerOrderPackage(typPackage, typConnection))
+        typPackage.ID = dbc.Identity
+        typPackage.PackageID = 41
+        Assert.True(clsCustomerOrderPackage.UpdateCustomerOrderPackage(typPackage, typConnection))
+        Assert.Equal(41L, clsCustomerOrderPackage.GetCustomerOrderPackage(6, typConnection).Single().PackageID)
+
+        Dim typChange As New cls_CustomerOrderChangeLog With {.CustomerOrderID = 6, .ChangedFieldID = 2, .ValueBefore = "A", .ValueAfter = "B", .DateUpdated = #7/1/2026#}
+        Assert.True(clsCustomerOrderChangeLog.InsertCustomerOrderChangeLog(typChange, typConnection))
+        typChange.ID = dbc.Identity
+        typChange.ReasonID = 8
+        Assert.True(clsCustomerOrderChangeLog.UpdateCustomerOrderChangeLog(typChange, typConnection))
+        Dim typReadChange As cls_CustomerOrderChangeLog = clsCustomerOrderChangeLog.GetCustomerOrderChangeLog(typChange.ID, typConnection)
+        Assert.Equal({"A", "B"}, {typReadChange.ValueBefore, typReadChange.ValueAfter})
+        Assert.Equal(8L, typReadChange.ReasonID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
