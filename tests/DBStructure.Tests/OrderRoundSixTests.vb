@@ -230,4 +230,34 @@ Public Class OrderRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DespatchedPurchaseCreditTakesItsStockOutOfItsBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lProductID As Long
+        Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
+        Dim colStock As New Hashtable From {{"@ProductID", lProductID}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'A-01', 'Aisle A')"))
+        colStock.Add("@BinID", dbc.Identity)
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 1, 100)", colStock))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatch] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [SOHQty]) VALUES (-1, @ProductID, 1, 'B1', 100)", colStock))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 1, 'B1', @BinID, 100)", colStock))
+        Dim lBatchBinID As Long = dbc.Identity
+        Dim lDespatchedID As Long = clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Despatched, typConnection)
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [PrincipalID], [StatusID]) VALUES ('PC0001', 7, 1, -1, @StatusID)", New Hashtable From {{"@StatusID", lDespatchedID}}))
+        Dim typCredit As New cls_PurchaseCredit With {.ID = dbc.Identity, .WarehouseID = 1, .PrincipalID = -1, .StatusID = lDespatchedID, ._OrigStatusID = lDespatchedID, ._IsDespatch = True, .DespatchDate = #7/1/2026#}
+        typCredit.PurchaseCreditLines = {New cls_PurchaseCreditLine With {.LineNumber = "1", .ProductID = lProductID, .ProductUOMID = lUOMID, .QtyCredited = 2, .UnitCost = 2.5}}
+        typCredit.PurchaseCreditLines(0).BatchDetailLines.Add(New cls_PurchaseCreditBatchDetail With {.ProdWHBatchBinID = lBatchBinID, .SerialBatch = "B1", .QtyCredited = 2, .QtyDespatched = 2, ._BinLocationID = CLng(colStock("@BinID"))})
+
+        Assert.True(clsPurchaseCreditLine.SavePurchaseCreditLines(typCredit, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' Two cartons of 12 leave bin A-01 as a purchase credit transaction of the credit.
+        Assert.Equal(76D, CDec(dbc.GetDataSet("SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+        Dim rowTransaction As DataRow = dbc.GetDataSet("SELECT [Qty], [TransactionType], [ReferenceID] FROM [WMS_StockTransaction]").Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(-24D, CDec(rowTransaction("Qty")))
+        Assert.Equal(CInt(StockTransType.PURCHASECREDIT), CInt(rowTransaction("TransactionType")))
+        Assert.Equal(typCredit.ID, CLng(rowTransaction("ReferenceID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
