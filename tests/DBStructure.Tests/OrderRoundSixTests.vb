@@ -260,4 +260,60 @@ Public Class OrderRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PurchaseCreditsChargesAndPackagesAreSavedAndReadBackWithIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lEnteredID As Long = clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Entered, typConnection)
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [PrincipalID], [StatusID]) VALUES ('PC0001', 7, 1, -1, @StatusID)", New Hashtable From {{"@StatusID", lEnteredID}}))
+        Dim typCredit As New cls_PurchaseCredit With {.ID = dbc.Identity, .StatusID = lEnteredID}
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [WarehouseID]) VALUES ('PAL0001', 1)"))
+        typCredit.PackageLines.Add(New cls_PurchaseCreditPackage With {.PackageID = dbc.Identity})
+        typCredit.PurchaseCreditExtraCharges = {New cls_PurchaseCreditExtraCharges With {.ChargeID = 3, .ChargeQuantity = 1, .ChargeTotal = 15, .Comment = "Return freight"}}
+
+        Assert.True(clsPurchaseCreditExtraCharges.SavePurchaseCreditExtraCharges(typCredit, typConnection))
+        Assert.True(clsPurchaseCreditPackage.SavePurchaseCreditPackages(typCredit, typConnection))
+
+        Dim typRead As cls_PurchaseCredit = clsPurchaseCredit.GetPurchaseCreditDetails(typCredit.ID, typConnection)
+        Assert.Equal("Return freight", typRead.PurchaseCreditExtraCharges.Single().Comment)
+        Assert.Equal(typCredit.PackageLines(0).PackageID, typRead.PackageLines.Single().PackageID)
+        ' The package is held for the credit.
+        Assert.Equal(1, CInt(dbc.GetDataSet("SELECT [IsReserved] FROM [WMS_Package]").Tables(0).Rows(0)(0)))
+        Assert.Equal(15D, CDec(clsPurchaseCreditExtraCharges.GetPurchaseCreditExtraCharges(typCredit.ID, typConnection).Tables(0).Rows(0)("ChargeTotal")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseCreditRecordsKeptOneByOneAreReadBackChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [PrincipalID]) VALUES ('PC0001', 7, 1, -1)"))
+        Dim lCreditID As Long = dbc.Identity
+        Dim typLine As New cls_PurchaseCreditLine With {.PurchaseCreditID = lCreditID, .LineNumber = "1", .ProductID = 31, .QtyCredited = 2}
+        Assert.True(clsPurchaseCreditLine.InsertPurchaseCreditLine(typLine, typConnection))
+        typLine.ID = dbc.Identity
+        typLine.QtyCredited = 3
+        Assert.True(clsPurchaseCreditLine.UpdatePurchaseCreditLine(typLine, typConnection))
+        Dim typBatch As New cls_PurchaseCreditBatchDetail With {.PurchaseCreditID = lCreditID, .PurchaseCreditLineID = typLine.ID, .SerialBatch = "B1", .QtyCredited = 2}
+        Assert.True(clsPurchaseCreditBatchDetail.InsertPurchaseCreditBatchDetail(typBatch, typConnection))
+        typBatch.ID = dbc.Identity
+        typBatch.QtyCredited = 3
+        Assert.True(clsPurchaseCreditBatchDetail.UpdatePurchaseCreditBatchDetail(typBatch, typConnection))
+        Dim typCharge As New cls_PurchaseCreditExtraCharges With {.PurchaseCreditID = lCreditID, .ChargeID = 3, .ChargeQuantity = 1, .ChargeTotal = 15}
+        Assert.True(clsPurchaseCreditExtraCharges.InsertPurchaseCreditExtraCharges(typCharge, typConnection))
+        typCharge.ID = dbc.Identity
+        typCharge.ChargeTotal = 20
+        Assert.True(clsPurchaseCreditExtraCharges.UpdatePurchaseCreditExtraCharges(typCharge, typConnection))
+        Dim typPackage As New cls_PurchaseCreditPackage With {.PurchaseCreditID = lCreditID, .PackageID = 40}
+        Assert.True(clsPurchaseCreditPackage.InsertPurchaseCreditPackage(typPackage, typConnection))
+        typPackage.ID = dbc.Identity
+        typPackage.PackageID = 41
+        Assert.True(clsPurchaseCreditPackage.UpdatePurchaseCreditPackage(typPackage, typConnection))
+
+        Dim sRead As String = "SELECT (SELECT [QtyCredited] FROM [PurchaseCreditLine]) AS [Line], (SELECT [QtyCredited] FROM [PurchaseCreditBatchDetail]) AS [Batch], (SELECT [ChargeTotal] FROM [PurchaseCreditExtraCharges]) AS [Charge], (SELECT [PackageID] FROM [PurchaseCreditPackage]) AS [Package]"
+        Dim drRead As DataRow = dbc.GetDataSet(sRead).Tables(0).Rows(0)
+        Assert.Equal({3D, 3D, 20D, 41D}, {CDec(drRead("Line")), CDec(drRead("Batch")), CDec(drRead("Charge")), CDec(drRead("Package"))})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
