@@ -316,4 +316,39 @@ Public Class OrderRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PurchaseOrderAndRequestRecordsKeptOneByOneAreReadBackChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim typCharge As New cls_PurchaseOrderExtraCharges With {.PurchaseOrderID = 7, .ChargeID = 3, .ChargeQuantity = 1, .ChargeTotal = 15, .LocalChargeTotal = 15}
+        Assert.True(clsPurchaseOrderExtraCharges.InsertPurchaseOrderExtraCharges(typCharge, typConnection))
+        typCharge.ID = dbc.Identity
+        typCharge.ChargeTotal = 20
+        Assert.True(clsPurchaseOrderExtraCharges.UpdatePurchaseOrderExtraCharges(typCharge, typConnection))
+        Dim typTest As New cls_PurchaseOrderLabTest With {.PurchaseOrderLineID = 8, .TestID = 31, .QtyOrdered = 1, .UnitCost = 40}
+        Assert.True(clsPurchaseOrderLabTest.InsertPurchaseOrderLabTest(typTest, typConnection))
+        typTest.ID = dbc.Identity
+        typTest.UnitCost = 45
+        Assert.True(clsPurchaseOrderLabTest.UpdatePurchaseOrderLabTest(typTest, typConnection))
+        Dim typUpdateCharge As New cls_PurchaseOrderCostUpdateExtraCharges With {.PurchaseOrderCostUpdateID = 9, .CreditorInvoiceID = 4, .ExtraChargeID = 5, .ChargeAmount = 40}
+        Assert.True(clsPurchaseOrderCostUpdateExtraCharges.InsertPurchaseOrderCostUpdateExtraCharges(typUpdateCharge, typConnection))
+        typUpdateCharge.ID = dbc.Identity
+        typUpdateCharge.ChargeAmount = 45
+        Assert.True(clsPurchaseOrderCostUpdateExtraCharges.UpdatePurchaseOrderCostUpdateExtraCharges(typUpdateCharge, typConnection))
+        Dim typRequestLine As New cls_PurchaseRequestLine With {.PurchaseRequestID = 6, .LineNumber = "1", .ProductID = 31, .QtyRequested = 2}
+        Assert.True(clsPurchaseRequestLine.InsertPurchaseRequestLine(typRequestLine, typConnection))
+        typRequestLine.ID = dbc.Identity
+        typRequestLine.QtyRequested = 3
+        Assert.True(clsPurchaseRequestLine.UpdatePurchaseRequestLine(typRequestLine, typConnection))
+        Assert.True(clsPurchaseRequestToOrderLine.InsertPurchaseRequestToOrderLine(New cls_PurchaseRequestToOrderLine With {.RequestToOrderID = 2, .PurchaseRequestLineID = typRequestLine.ID, .SupplierID = 7, .CostPrice = 2.5D}, typConnection))
+        Dim lToOrderLineID As Long = dbc.Identity
+
+        Assert.Equal(20D, CDec(dbc.GetDataSet("SELECT [ChargeTotal] FROM [PurchaseOrderExtraCharges]").Tables(0).Rows(0)(0)))
+        Assert.Equal(45D, CDec(clsPurchaseOrderLabTest.GetPurchaseOrderLabTest(typTest.ID, typConnection).UnitCost))
+        Assert.Equal(45D, CDec(dbc.GetDataSet("SELECT [ChargeAmount] FROM [PurchaseOrderCostUpdateExtraCharges]").Tables(0).Rows(0)(0)))
+        Assert.Equal(3D, CDec(dbc.GetDataSet("SELECT [QtyRequested] FROM [PurchaseRequestLine]").Tables(0).Rows(0)(0)))
+        Assert.Equal(typRequestLine.ID, clsPurchaseRequestToOrderLine.GetPurchaseRequestToOrderLine(lToOrderLineID, typConnection).PurchaseRequestLineID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
