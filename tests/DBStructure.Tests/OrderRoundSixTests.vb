@@ -199,7 +199,7 @@ Public Class OrderRoundSixTests
     End Sub
 
     <Fact>
-    Public Sub CustomerOrderLinePackageAndChangeKeptOneByOneAreReadBackChanged()
+    Public Sub OrderLinePackagesAndChangeKeptOneByOneAreReadBackChanged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code]) VALUES ('BREAD')"))
@@ -218,6 +218,12 @@ Public Class OrderRoundSixTests
         typPackage.PackageID = 41
         Assert.True(clsCustomerOrderPackage.UpdateCustomerOrderPackage(typPackage, typConnection))
         Assert.Equal(41L, clsCustomerOrderPackage.GetCustomerOrderPackage(6, typConnection).Single().PackageID)
+        Dim typSalesPackage As New cls_SalesOrderPackage With {.SalesOrderID = 5, .PackageID = 40}
+        Assert.True(clsSalesOrderPackage.InsertSalesOrderPackage(typSalesPackage, typConnection))
+        typSalesPackage.ID = dbc.Identity
+        typSalesPackage.PackageID = 42
+        Assert.True(clsSalesOrderPackage.UpdateSalesOrderPackage(typSalesPackage, typConnection))
+        Assert.Equal(42L, clsSalesOrderPackage.GetSalesOrderPackage(5, typConnection).Single().PackageID)
 
         Dim typChange As New cls_CustomerOrderChangeLog With {.CustomerOrderID = 6, .ChangedFieldID = 2, .ValueBefore = "A", .ValueAfter = "B", .DateUpdated = #7/1/2026#}
         Assert.True(clsCustomerOrderChangeLog.InsertCustomerOrderChangeLog(typChange, typConnection))
@@ -348,6 +354,19 @@ Public Class OrderRoundSixTests
         Assert.Equal(45D, CDec(dbc.GetDataSet("SELECT [ChargeAmount] FROM [PurchaseOrderCostUpdateExtraCharges]").Tables(0).Rows(0)(0)))
         Assert.Equal(3D, CDec(dbc.GetDataSet("SELECT [QtyRequested] FROM [PurchaseRequestLine]").Tables(0).Rows(0)(0)))
         Assert.Equal(typRequestLine.ID, clsPurchaseRequestToOrderLine.GetPurchaseRequestToOrderLine(lToOrderLineID, typConnection).PurchaseRequestLineID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CustomersOwnDeliveryAreaOfAPostcodeIsChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [PostCodeToDeliveryAreaCustomer] ([PostCodeToDeliveryAreaID], [CustomerID], [PickupDeliveryAreaID]) VALUES (4, 12, 20)"))
+        Dim typArea As New cls_PostCodeToDeliveryAreaCustomer With {.ID = dbc.Identity, .PostCodeToDeliveryAreaID = 4, .CustomerID = 12, .PickupDeliveryAreaID = 21}
+
+        Assert.True(clsPostCodeToDeliveryAreaCustomer.UpdatePostCodeToDeliveryAreaCustomer(typArea, typConnection))
+
+        Assert.Equal(21L, CLng(dbc.GetDataSet("SELECT [PickupDeliveryAreaID] FROM [PostCodeToDeliveryAreaCustomer] WHERE [ID] = " & typArea.ID).Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
