@@ -370,4 +370,33 @@ Public Class OrderRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub LinesOfAnOrderAQuoteAndATemplateAreReadBackByTheirID()
+        Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_TEMPLATE", "SalesOrder_Template", "OrderNo", "ST")
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        ' The product is kept in units (its stock-on-hand unit, as every product has one).
+        Dim lUnitID As Long = TestDatabase.AddParam(typConnection, "UOM", "EA", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [SOH_UOMID] = @UOMID WHERE [ID] = @ProductID", New Hashtable From {{"@UOMID", lUnitID}, {"@ProductID", lProductID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [Description], [ConversionQty]) VALUES (@ProductID, @UOMID, 'Each', 1)", New Hashtable From {{"@UOMID", lUnitID}, {"@ProductID", lProductID}}))
+        Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
+        Dim typQuote As cls_SalesOrder = SalesQuoteTests.NewOrder(lCartonID)
+        Dim typTemplate As cls_SalesOrder = SalesQuoteTests.NewOrder(lCartonID)
+        typQuote.SalesOrderLines(0).ProductID = lProductID
+        typTemplate.SalesOrderLines(0).ProductID = lProductID
+        typTemplate.SalesOrderLines(0).QtyOrdered = 7
+        Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
+        Assert.Equal("ST0001", clsSalesOrder_Template.InsertSalesOrder(typTemplate, typConnection))
+
+        Dim typOrderLine As cls_SalesOrderLine = clsSalesOrderLine.GetSalesOrderLine(typOrder.SalesOrderLines(0).ID, typConnection)
+        Dim typQuoteLine As cls_SalesOrderLine = clsSalesOrderLine_Quote.GetSalesOrderLine(typQuote.SalesOrderLines(0).ID, typConnection)
+        Dim typTemplateLine As cls_SalesOrderLine = clsSalesOrderLine_Template.GetSalesOrderLine(typTemplate.SalesOrderLines(0).ID, typConnection)
+
+        Assert.Equal({typOrder.ID, typQuote.ID, typTemplate.ID}, {typOrderLine.SalesOrderID, typQuoteLine.SalesOrderID, typTemplateLine.SalesOrderID})
+        Assert.Equal({5D, 5D, 7D}, {CDec(typOrderLine.QtyOrdered), CDec(typQuoteLine.QtyOrdered), CDec(typTemplateLine.QtyOrdered)})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
