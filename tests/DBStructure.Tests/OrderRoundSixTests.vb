@@ -199,7 +199,7 @@ Public Class OrderRoundSixTests
     End Sub
 
     <Fact>
-    Public Sub OrderLinePackagesAndChangeKeptOneByOneAreReadBackChanged()
+    Public Sub OrderLinesPackagesRunsAndChangeKeptOneByOneAreReadBackChanged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code]) VALUES ('BREAD')"))
@@ -224,6 +224,12 @@ Public Class OrderRoundSixTests
         typSalesPackage.PackageID = 42
         Assert.True(clsSalesOrderPackage.UpdateSalesOrderPackage(typSalesPackage, typConnection))
         Assert.Equal(42L, clsSalesOrderPackage.GetSalesOrderPackage(5, typConnection).Single().PackageID)
+        Dim typRun As New cls_SalesOrderBulkSlipDelivRun With {.SalesOrderBulkSlipID = 3, .DeliveryRunID = 10}
+        Assert.True(clsSalesOrderBulkSlipDelivRun.InsertSalesOrderBulkSlipDelivRun(typRun, typConnection))
+        typRun.ID = dbc.Identity
+        typRun.DeliveryRunID = 11
+        Assert.True(clsSalesOrderBulkSlipDelivRun.UpdateSalesOrderBulkSlipDelivRun(typRun, typConnection))
+        Assert.Equal(11L, clsSalesOrderBulkSlipDelivRun.GetSalesOrderBulkSlipDelivRun(typRun.ID, typConnection).DeliveryRunID)
 
         Dim typChange As New cls_CustomerOrderChangeLog With {.CustomerOrderID = 6, .ChangedFieldID = 2, .ValueBefore = "A", .ValueAfter = "B", .DateUpdated = #7/1/2026#}
         Assert.True(clsCustomerOrderChangeLog.InsertCustomerOrderChangeLog(typChange, typConnection))
