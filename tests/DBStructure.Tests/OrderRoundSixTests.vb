@@ -405,4 +405,27 @@ Public Class OrderRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CustomerOrderLineSavedWithItsBinKeepsItsBatchDetailAndReservesTheBin()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        CustomerOrderTests.AddOrderNumbering(typConnection)
+        CustomerOrderTests.AddStockRow(typConnection)
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (4, 'A-01', 'Aisle A')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (3, 31, 4, @BinID, 100)", New Hashtable From {{"@BinID", dbc.Identity}}))
+        Dim lBatchBinID As Long = dbc.Identity
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
+        typOrder.CustomerOrderLines(0).QtyShipped = 5
+        typOrder.CustomerOrderLines(0).BatchDetailLines.Add(New cls_CustomerOrderBatchDetail With {.ProductID = 31, .ProdWHBatchBinID = lBatchBinID, .QtyOrdered = 5, .QtyShipped = 5})
+
+        Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+
+        Dim rowDetail As DataRow = dbc.GetDataSet("SELECT [CustomerOrderID], [CustomerOrderLineID], [SOHQtyShipped] FROM [CustomerOrderBatchDetail]").Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({typOrder.ID, typOrder.CustomerOrderLines(0).ID}, {CLng(rowDetail("CustomerOrderID")), CLng(rowDetail("CustomerOrderLineID"))})
+        Assert.Equal(60D, CDec(rowDetail("SOHQtyShipped")))
+        ' Five cartons of 12 are held in the bin for the order.
+        Assert.Equal(60D, CDec(dbc.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
