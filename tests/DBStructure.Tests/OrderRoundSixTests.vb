@@ -428,4 +428,25 @@ Public Class OrderRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CostDetailsSavedAgainUpdateTheirRowsAndDropTheRemovedOne()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFreightID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST", "FRT", 0)
+        Dim lInsuranceID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_COST", "INS", 0)
+        Dim typOrder As New cls_PurchaseOrder With {.ID = 7, .SupplierID = 3}
+        typOrder.PurchaseOrderCostDetails.Add(New cls_PurchaseOrderCostDetail With {.PurchaseCostID = lFreightID, .CostMethodENum = ePurchaseCostMethod.RatePerUnit, .Rate1 = 0.5})
+        typOrder.PurchaseOrderCostDetails.Add(New cls_PurchaseOrderCostDetail With {.PurchaseCostID = lInsuranceID, .CostMethodENum = ePurchaseCostMethod.RatePerUnit, .Rate1 = 0.1})
+        Assert.True(clsPurchaseOrderCostDetail.InsertPurchaseOrderCostDetail_List(typOrder, typConnection))
+        Dim lFreightRowID As Long = clsPurchaseOrderCostDetail.GetPurchaseOrderCostDetail(" WHERE [PurchaseCostID] = " & lFreightID, typConnection).ID
+
+        typOrder.PurchaseOrderCostDetails(0).Rate1 = 0.75
+        typOrder.PurchaseOrderCostDetails.RemoveAt(1)
+        Assert.True(clsPurchaseOrderCostDetail.InsertPurchaseOrderCostDetail_List(typOrder, typConnection))
+
+        Dim rowCost As DataRow = clsPurchaseOrderCostDetail.GetPurchaseOrderCostDetail_Dataset(" WHERE [PurchaseOrderID] = 7", typConnection).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(lFreightRowID, CLng(rowCost("ID")))
+        Assert.Equal(0.75D, CDec(rowCost("Rate1")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
