@@ -2979,7 +2979,7 @@ EndFunction:
             drwNewRow("EndRestTime") = dteTime.AddHours(decBreakLength)
             drwNewRow("DispLineDate") = dteTime
             drwNewRow("DispLineTime") = dteTime
-            drwNewRow("ComplyDesc") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.ID)
+            drwNewRow("ComplyDesc") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ReturnTypes.Description)
             drwNewRow("ReasonDesc") = ""
             dtvTripPlan.Table.Rows.Add(drwNewRow)
             dtvTripPlan.Table.AcceptChanges()

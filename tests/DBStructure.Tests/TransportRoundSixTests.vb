@@ -1,0 +1,136 @@
+''' <summary>Transport jobs of round six: the fatigue processor's trip plan, long hours and driver rankings, and a pre-delivery confirmation refused on a locked manifest.</summary>
+Public Class TransportRoundSixTests
+
+    ''' <summary>
+    ''' The fatigue processor keeps its rules and scheme IDs, and the break types their rows, in
+    ''' Shared lists loaded from the first database that reads them; each test has its own.
+    ''' </summary>
+    Private Shared Sub ForgetFatigueCaches()
+        For Each sList As String In {"_lstStdFatigueRules", "_lstBFMFatigueRules", "_lstCompanySTDRules", "_lstCompanyBFMRules"}
+            CType(GetType(clsFatigueProcessor).GetField(sList, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), List(Of cls_TMS_FatigueRule)).Clear()
+        Next
+        GetType(clsFatigueProcessor).GetField("_lSTDSchemeID", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
+        GetType(clsTripPlanBreakTypeVar).GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>Trip planning as FatigueTests seeds it, both schemes, a night from 22:00 to 06:00 and one rule; returns the time zone's ID.</summary>
+    Private Shared Function SeedFatigue(ByVal typConnection As clsConnectionVars, ByRef lDriverID As Long, ByVal eScheme As eFatigueScheme, ByVal typRule As cls_TMS_FatigueRule) As Long
+        ForgetFatigueCaches()
+        Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
+        Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
+        Dim lBFMID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
+        Assert.True(clsFatigueSetup.Save_TMS_FatigueSetup(New cls_TMS_FatigueSetup With {.StartNightWorkHour = #10:00:00 PM#, .FinishNightWorkHour = #6:00:00 AM#, .StartNightRestHour = #10:00:00 PM#, .FinishNightRestHour = #8:00:00 AM#}, typConnection))
+        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
+        typRule.FatigueSchemeID = If(eScheme = eFatigueScheme.STD, lStandardID, lBFMID)
+        Assert.True(clsFatigueRule.InsertTMS_FatigueRule(typRule, typConnection))
+        Return lTimeZoneID
+    End Function
+
+    ''' <summary>A diary day of the driver's, working (in the diary's local time) from dteFrom for the given hours, one line a quarter hour.</summary>
+    Private Shared Sub AddWorkedDiary(ByVal typConnection As clsConnectionVars, ByVal lDriverID As Long, ByVal lTimeZoneID As Long, ByVal dteFrom As Date, ByVal decHours As Decimal)
+        Dim typDiary As New cls_TMS_WorkDiary With {.DriverID = lDriverID, .DiaryDate = dteFrom.Date, .TimeZoneID = lTimeZoneID}
+        For i As Integer = 0 To CInt(decHours * 4) - 1
+            typDiary.DiaryLines.Add(New cls_TMS_WorkDiaryLine With {.LineTime = dteFrom.AddMinutes(15 * i), .Location = "Road", .WorkingFlag = 1})
+        Next
+        Assert.True(clsWorkDiary.InsertTMS_WorkDiary(typDiary, typConnection))
+    End Sub
+
+    <Fact>
+    Public Sub GeneratedTripPlanPutsARestIntoALongTripAndEveryLineComplies()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Try
+            Dim lDriverID As Long
+            Dim lTimeZoneID As Long = SeedFatigue(typConnection, lDriverID, eFatigueScheme.STD, New cls_TMS_FatigueRule With {.TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7})
+            For Each eType As eTripPlanBreakType In [Enum].GetValues(GetType(eTripPlanBreakType))
+                TestDatabase.AddParam(typConnection, "TRIP_PLAN_BREAK_TYPE", eType.ToString, eType)
+            Next
+            Dim typResults As clsFatigueProcessor.FatigueProcessorResults = Nothing
+            Dim objProcessor As New clsFatigueProcessor
+            AddHandler objProcessor.TripPlanGenerated, Sub(sender, e) typResults = e
+
+            ' Sixteen hours from 06:00 with no history: at most twelve may be worked.
+            objProcessor.GenerateTripPlan(#3/2/2026 6:00:00 AM#, lDriverID, False, 16, eFatigueScheme.STD, "Brisbane", "Rockhampton", lTimeZoneID, lTimeZoneID, 0, typConnection)
+
+            Assert.False(typResults.HasAborted)
+            ' Twelve hours' work, the night's rest from 18:00 to 06:00, and the four hours left; each line shows "Yes" as it complies.
+            Assert.Equal("2 06:00 JourneyStart 0 Brisbane Yes;2 18:00 NightRest 12  Yes;3 10:00 Destination 0 Rockhampton Yes",
+                         String.Join(";", typResults.ResultsView.Cast(Of DataRowView).Select(Function(r) CDate(r("LineTime")).ToString("d HH:mm") & " " & String.Join(" ", r("BreakTypeDesc"), r("BreakLength"), r("Location"), r("ComplyDesc")))))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetFatigueCaches()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DriversLongHoursAreSummedPerDayWithTheNightHours()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Try
+            Dim lDriverID As Long
+            Dim lTimeZoneID As Long = SeedFatigue(typConnection, lDriverID, eFatigueScheme.BFM, New cls_TMS_FatigueRule With {.TimePeriod = 168, .MaxWork = 72, .MaxLongHours = 36, .MinTotalRest = 24, .MinRestBlockLength = 7})
+            ' Three hours from 20:00 on the 5th, the last of them night work.
+            AddWorkedDiary(typConnection, lDriverID, lTimeZoneID, #3/5/2026 8:00:00 PM#, 3)
+
+            Dim lstDays As List(Of clsFatigueProcessor.cls_LongHour) = New clsFatigueProcessor().GetDriverLongHours(lDriverID, #3/9/2026#, lTimeZoneID, lTimeZoneID, typConnection)
+
+            ' Seven days back from the 9th: the 2nd is day 0, the 5th day 3.
+            Assert.Equal("0/0;0/0;0/0;3/1;0/0;0/0;0/0", String.Join(";", lstDays.Select(Function(d) d.WorkHours.ToString("0.##") & "/" & d.NightHours.ToString("0.##"))))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetFatigueCaches()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RestedDriverRanksAboveOneWhoWorkedTheDayBefore()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Try
+            Dim lWorkedID As Long
+            Dim lTimeZoneID As Long = SeedFatigue(typConnection, lWorkedID, eFatigueScheme.BFM, New cls_TMS_FatigueRule With {.TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7})
+            Dim lRestedID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Driver] ([EmployeeNo], [Name]) VALUES ('E043', 'Kim Lee')")
+            AddWorkedDiary(typConnection, lWorkedID, lTimeZoneID, #3/1/2026 2:00:00 PM#, 8)
+            Dim typResults As clsFatigueProcessor.DriverRankingResults = Nothing
+            Dim objProcessor As New clsFatigueProcessor
+            AddHandler objProcessor.DriverRankingsGenerated, Sub(sender, e) typResults = e
+
+            ' A ten-hour trip from 06:00 Brisbane time (20:00 UTC the day before).
+            objProcessor.GenerateDriverRankings(New Dictionary(Of Long, Long) From {{lWorkedID, lTimeZoneID}, {lRestedID, lTimeZoneID}}, #3/1/2026 8:00:00 PM#, 10, typConnection)
+
+            Assert.False(typResults.HasAborted)
+            ' Rested, the driver may work 17 hours (24 less 7 of rest) from the start; the other's rest ended at 05:45.
+            Assert.Equal(16.75D, typResults.DriverRankings(lWorkedID).Ranking)
+            Assert.Equal(17D, typResults.DriverRankings(lRestedID).Ranking)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetFatigueCaches()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmationOutsideALockedManifestIsRefusedNamingItsHolderAndLeavesTheManifest()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed))
+        TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "MANIFEST", eRecordLockType.Manifest)
+        Dim lManifestID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([BulkSlipPrintNeededFlag]) VALUES (0)")
+        Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions], [DeliveryDate]) VALUES ('CN000001', '', @p0)", #3/9/2026#)
+        Dim lOrderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [ConsignmentID], [DeliveryDate]) VALUES ('SO1', '00', @p0, @p1)", lConsignmentID, #3/9/2026#)
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ManifestFleetID], [ConsignmentID], [ManifestType]) VALUES (@p0, 2, @p1, @p2)", lManifestID, lConsignmentID, CInt(e_ManifestType.Pickup))
+        ' Anna has the manifest open; Ben confirms a date after its run.
+        typConnection.chlHandler.UserID = TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')")
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.Manifest, lManifestID, typConnection))
+        typConnection.chlHandler.UserID = TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ben', 'Ben')")
+        Dim typConfirmation As New cls_TMS_PreDeliveryConfirmation With {.SenderReceiverID = 3, .ManifestID = lManifestID, ._ManifestNumber = "M1", .ManifestStartDate = #3/10/2026#, .ManifestFinishDate = #3/14/2026#, .BookedWith = "Jo", .Lines = New List(Of cls_TMS_PreDeliveryConfirmationLine)}
+        typConfirmation.Lines.Add(New cls_TMS_PreDeliveryConfirmationLine With {.ReferenceTableTypeID = clsPreDeliveryConfirmation.enumDocumentType.CustomerOrder, .ReferenceTableID = lOrderID, ._ConsignmentNumber = "CN000001",
+                                                                                ._ConsignmentID = lConsignmentID, .ConfirmResultID = lConfirmedID, .ConfirmedDeliveryDate = #3/20/2026#, .Notes = "", .AttemptNumber = 1})
+
+        Assert.False(clsPreDeliveryConfirmation.InsertOrUpdate_PreDeliveryConfirmation(typConfirmation, typConnection))
+
+        Assert.Equal("1", TransportLastJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [TMS_ManifestLine]"))
+        Assert.Equal("0", TransportLastJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [TMS_PreDeliveryConfirmation]"))
+        Assert.Equal("2026-03-09", TransportLastJobsTests.Rows(typConnection, "SELECT strftime('%Y-%m-%d', [DeliveryDate]) FROM [CustomerOrder]"))
+        ' The refusal, naming the manifest and its holder, is all the handler kept: no question is asked.
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory().Trim()
+        Assert.Single(sHistory.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.EndsWith("clsPreDeliveryConfirmation_3: M1, Anna", sHistory)
+    End Sub
+
+End Class
