@@ -133,4 +133,36 @@ Public Class TransportRoundSixTests
         Assert.EndsWith("clsPreDeliveryConfirmation_3: M1, Anna", sHistory)
     End Sub
 
+    <Fact>
+    Public Sub ReadyConsignmentIsAddedOntoItsReceiversOpenParentWithItsLineAndItems()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        TransportJobsTests.ClearStatusLists()
+        Try
+            Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
+            Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
+            Dim typParent As New cls_TMS_Consignment With {.Consignment_Number = "CN-P", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .IsConsolidatedParent = DBConnector.YesNoType.Yes, .ReceiverID = 21}
+            Assert.True(clsConsignment.InsertConsignment(typParent, typConnection))
+            Dim typChild As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .Consignment_Reference = "PO77", .SenderName = "Acme", .ReceiverID = 21}
+            typChild.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 2, .Weight = 40}}
+            Assert.True(clsConsignment.InsertConsignment(typChild, typConnection))
+            Dim lLineID As Long = typChild.ConsignmentLines(0).ID
+            Dim lSecondItemID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@p0, 1, 1, 20, 'CN000001-1'), (@p0, 2, 1, 20, 'CN000001-2')", lLineID)
+            Dim typReceiver As New clsConsolidatedConsignmentFunction.ReceiverInfo With {.ReceiverID = 21, .ReceiverName = "Bolt", .ConsolidatedParentID = typParent.ID}
+            typReceiver.ChildIDs.Add(typChild.ID)
+            Dim lstParents As List(Of clsConsolidatedConsignmentFunction.ParentInfo) = Nothing
+
+            Assert.True(clsConsolidatedConsignmentFunction.CreateConsolidatedConsignments(New Dictionary(Of Long, clsConsolidatedConsignmentFunction.ReceiverInfo) From {{21, typReceiver}}, typConnection, lstParents), typConnection.chlHandler.GetMessageHistory())
+
+            Assert.Equal("CN-P", Assert.Single(lstParents).Number)
+            Assert.Equal("1|" & typParent.ID, TransportLastJobsTests.Rows(typConnection, "SELECT [IsConsolidatedChild], [ConsolidatedParentID] FROM [TMS_Consignment] WHERE [ID] = " & typChild.ID))
+            Assert.Equal(String.Join("|", lFinEnteredID, lConfirmedID, 1), TransportLastJobsTests.Rows(typConnection, "SELECT [FinancialStatusID], [PhysicalStatusID], [ZeroCostConsignment] FROM [TMS_Consignment] WHERE [ID] = " & typParent.ID))
+            Assert.Equal("PO77 - 1|Cartons-Acme|" & typChild.ID, TransportLastJobsTests.Rows(typConnection, "SELECT [Reference], [Description], [ConsignmentChildID] FROM [TMS_ConsignmentLine] WHERE [ConsignmentID] = " & typParent.ID))
+            ' The parent's items point at the child's.
+            Assert.Equal("1|" & (lSecondItemID - 1) & ";2|" & lSecondItemID, TransportLastJobsTests.Rows(typConnection, "SELECT I.[ItemNo], I.[ChildCNItemLineID] FROM [TMS_CNItemLine] I JOIN [TMS_ConsignmentLine] L ON L.[ID] = I.[ConsignmentLineID] WHERE L.[ConsignmentID] = " & typParent.ID & " ORDER BY I.[ItemNo]"))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            TransportJobsTests.ClearStatusLists()
+        End Try
+    End Sub
+
 End Class
