@@ -165,4 +165,28 @@ Public Class TransportRoundSixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ReportCountsTheRowsItsMainCriteriaLeaves()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each sOrderNo As String In {"SO1", "SO2", "PO3"}
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo]) VALUES (@p0, '00')", sOrderNo)
+        Next
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Orders", .Description = "Customer orders"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "CustomerOrder", .ViewAlias = "O", .ViewOrder = 1, .JoinType = cls_DWZ_Builder_View.eJoinType.None})
+        typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "OrderNo", .FieldAlias = "Order", .FieldOrder = 1, .IncludeInSearch = DBConnector.YesNoType.Yes})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = "Sales orders", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}
+        typReport.ReportCriteria.Add(New cls_DWZ_Report_Criteria(typConnection) With {.FieldAlias = "Order", .SearchTypeEnum = cls_DWZ_Report_Criteria.enumSearchType.StartsWith, .SearchString = "SO", .IsMainCriteria = DBConnector.YesNoType.Yes})
+        Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
+        Dim typRead As cls_DWZ_Report = clsDWZ_Report.GetDWZReport(typReport.ID, typConnection)
+
+        ' The screen gives the criteria its field's type, which is not stored with it.
+        Dim typMain As cls_DWZ_Report_Criteria = typRead.GetMainCriteria()
+        Assert.Equal("SO", typMain.SearchString)
+        typMain.SqlDataType = cls_DWZ_Builder_Field.enumSQLDataType.nVarChar
+
+        Assert.Equal(2L, typRead.GetRecordCount())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
