@@ -189,4 +189,39 @@ Public Class TransportRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub FormLoadsTheReportAndBuilderItIsDesignedOver()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Orders", .Description = "Customer orders"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "CustomerOrder", .ViewAlias = "O", .ViewOrder = 1, .JoinType = cls_DWZ_Builder_View.eJoinType.None})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = "Sales orders", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}
+        Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
+        Dim objForms As New clsDWZ_Form(typConnection)
+        Dim typForm As New cls_DWZ_Form With {.DWZBuilderID = typBuilder.ID, .DWZReportID = typReport.ID}
+
+        Assert.True(objForms.LoadDWZReport(typForm))
+        Assert.True(objForms.LoadDWZBuilder(typForm))
+
+        Assert.Equal("Sales orders", typForm._DWZReport.Name)
+        Assert.Equal("O", Assert.Single(typForm._DWZBuilder.Views).ViewAlias)
+        ' A form over no report has nothing to load.
+        Assert.False(objForms.LoadDWZReport(New cls_DWZ_Form))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub UploadedSubcontractorInvoiceRowIsFoundByItsSubcontractorsCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typRow As New cls_TMS_SubcontractorInvoiceUpload With {.SubcontractorCode = "TRK01", .InvoiceNo = "INV-77", .Charges = 300D, .ConsignmentNo = "CN000001", .ManifestNo = "M00001"}
+
+        Assert.True(clsTMS_SubcontractorInvoiceUpload.InsertTMS_SubcontractorInvoiceUpload(typRow, typConnection))
+
+        Dim typRead As cls_TMS_SubcontractorInvoiceUpload = clsTMS_SubcontractorInvoiceUpload.GetTMS_SubcontractorInvoiceUpload(" WHERE [InvoiceNo] = 'INV-77'", typConnection)
+        Assert.Equal(300D, typRead.Charges)
+        Assert.True(clsTMS_SubcontractorInvoiceUpload.IsExist_TMS_SubcontractorInvoiceUpload("TRK01", typConnection))
+        Assert.False(clsTMS_SubcontractorInvoiceUpload.IsExist_TMS_SubcontractorInvoiceUpload("TRK01", typConnection, typRead.ID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
