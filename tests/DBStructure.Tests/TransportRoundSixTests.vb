@@ -224,4 +224,107 @@ Public Class TransportRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ConsignmentItemIsSavedAndEditedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typItem As New cls_TMS_CNItemLine With {.ConsignmentLineID = 4, .ItemNo = 1, .Items = 1, .Weight = 20, .Barcode = "CN000001-1"}
+        Assert.True(clsCNItemLine.InsertTMS_CNItemLine(typItem, typConnection))
+        Dim typRead As cls_TMS_CNItemLine = clsCNItemLine.GetTMS_CNItemLine(" WHERE [Barcode] = 'CN000001-1'", typConnection)
+
+        typRead.Weight = 25
+        Assert.True(clsCNItemLine.UpdateTMS_CNItemLine(typRead, typConnection))
+
+        Assert.Equal("4|25", TransportLastJobsTests.Rows(typConnection, "SELECT [ConsignmentLineID], [Weight] FROM [TMS_CNItemLine]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub WebBatchLineIsSavedAndMovedToAnotherConsignment()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsCNWebBatchLine.InsertTMS_CNWebBatchLine(New cls_TMS_CNWebBatchLine With {.TMS_CNWebBatchID = 3, .ConsignmentID = 7}, typConnection))
+        Dim typRead As cls_TMS_CNWebBatchLine = clsCNWebBatchLine.GetTMS_CNWebBatchLine(" WHERE [TMS_CNWebBatchID] = 3", typConnection)
+
+        typRead.ConsignmentID = 8
+        Assert.True(clsCNWebBatchLine.UpdateTMS_CNWebBatchLine(typRead, typConnection))
+
+        Assert.Equal("3|8", TransportLastJobsTests.Rows(typConnection, "SELECT [TMS_CNWebBatchID], [ConsignmentID] FROM [TMS_CNWebBatchLine]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FleetLinkLineIsSavedAndMovedToAnotherVehicle()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsFleetLinkLine.InsertFleetLinkLine(New cls_FleetLinkLine With {.FleetLinkID = 2, .FleetID = 5}, typConnection))
+        Dim typRead As cls_FleetLinkLine = clsFleetLinkLine.GetFleetLinkLine(" WHERE [FleetLinkID] = 2", typConnection)
+
+        typRead.FleetID = 6
+        Assert.True(clsFleetLinkLine.UpdateFleetLinkLine(typRead, typConnection))
+
+        Assert.Equal("2|6", TransportLastJobsTests.Rows(typConnection, "SELECT [FleetLinkID], [FleetID] FROM [FleetLinkLine]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PalletLoadLineIsSavedAndMovedToAnotherPackage()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOrderLineID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SalesOrderLine] ([SalesOrderID]) VALUES (31)")
+        Assert.True(clsPalletLoadLine.InsertWMS_PalletLoadLine(New cls_WMS_PalletLoadLine With {.PalletLoadID = 2, .PackageID = 5, .SalesOrderLineID = lOrderLineID}, typConnection))
+        Dim typRead As cls_WMS_PalletLoadLine = clsPalletLoadLine.GetWMS_PalletLoadLine(" WHERE [PalletLoadID] = 2", typConnection)
+        Assert.Equal(31L, typRead._SalesOrderID)
+
+        typRead.PackageID = 6
+        Assert.True(clsPalletLoadLine.UpdateWMS_PalletLoadLine(typRead, typConnection))
+
+        Assert.Equal("2|6|" & lOrderLineID, TransportLastJobsTests.Rows(typConnection, "SELECT [PalletLoadID], [PackageID], [SalesOrderLineID] FROM [WMS_PalletLoadLine]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ManifestExtraCostIsSavedAndRepriced()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTMS_ManifestExtraCost.InsertTMS_ManifestExtraCost(New cls_TMS_ManifestExtraCost With {.ManifestID = 4, .ChargeID = 2, .Description = "Tolls", .Quantity = 2, .Rate = 15, .Total = 30}, typConnection))
+        Dim typRead As cls_TMS_ManifestExtraCost = clsTMS_ManifestExtraCost.GetTMS_ManifestExtraCost(" WHERE [ManifestID] = 4", typConnection)
+        Assert.Equal("Tolls", typRead.Description)
+
+        typRead.Rate = 20
+        typRead.Total = 40
+        Assert.True(clsTMS_ManifestExtraCost.UpdateTMS_ManifestExtraCost(typRead, typConnection))
+
+        Assert.Equal("Tolls|20|40", TransportLastJobsTests.Rows(typConnection, "SELECT [Description], [Rate], [Total] FROM [TMS_ManifestExtraCost]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RegisterHeaderAndItsInvoiceLineAreSavedAndEdited()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typHeader As New cls_WELNEVIKRegisterHeader With {.RegisterNo = "R0001", .DebtorID = 3, .DateFrom = #3/1/2026#, .DateTo = #3/31/2026#, .TotalAmount = 120, .Notes = ""}
+        Assert.True(clsWELNEVIKRegisterHeader.InsertWELNEVIKRegisterHeader(typHeader, typConnection))
+        Dim typRead As cls_WELNEVIKRegisterHeader = clsWELNEVIKRegisterHeader.GetWELNEVIKRegisterHeader(" WHERE [RegisterNo] = 'R0001'", typConnection)
+        typRead.Notes = "March"
+        Assert.True(clsWELNEVIKRegisterHeader.UpdateWELNEVIKRegisterHeader(typRead, typConnection))
+        Assert.True(clsWELNEVIKRegisterDetail.InsertWELNEVIKRegisterDetail(New cls_WELNEVIKRegisterDetail With {.WELNEVIKRegisterHeaderID = typRead.ID, .InvoiceID = 11}, typConnection))
+        Dim typLine As cls_WELNEVIKRegisterDetail = clsWELNEVIKRegisterDetail.GetWELNEVIKRegisterDetail(" WHERE [WELNEVIKRegisterHeaderID] = " & typRead.ID, typConnection)
+
+        typLine.InvoiceID = 12
+        Assert.True(clsWELNEVIKRegisterDetail.UpdateWELNEVIKRegisterDetail(typLine, typConnection))
+
+        Assert.Equal("R0001|March|3", TransportLastJobsTests.Rows(typConnection, "SELECT [RegisterNo], [Notes], [DebtorID] FROM [WELNEVIKRegisterHeader]"))
+        Assert.Equal(typRead.ID & "|12", TransportLastJobsTests.Rows(typConnection, "SELECT [WELNEVIKRegisterHeaderID], [InvoiceID] FROM [WELNEVIKRegisterDetail]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DefaultDebtorOfASenderAndReceiverIsSavedAndChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTMS_DefaultDebtor.InsertTMS_DefaultDebtor(New cls_TMS_DefaultDebtor With {.SenderID = 3, .ReceiverID = 4, .DebtorID = 9, .Active = DBConnector.YesNoType.Yes}, typConnection))
+        Dim typRead As cls_TMS_DefaultDebtor = clsTMS_DefaultDebtor.GetTMS_DefaultDebtor(" WHERE [SenderID] = 3", False, typConnection)
+        Assert.Equal(9L, typRead.DebtorID)
+
+        typRead.DebtorID = 10
+        Assert.True(clsTMS_DefaultDebtor.UpdateTMS_DefaultDebtor(typRead, typConnection))
+
+        Assert.Equal("3|4|10", TransportLastJobsTests.Rows(typConnection, "SELECT [SenderID], [ReceiverID], [DebtorID] FROM [TMS_DefaultDebtor]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
