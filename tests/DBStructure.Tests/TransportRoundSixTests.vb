@@ -327,4 +327,89 @@ Public Class TransportRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CustomersRouteIsFoundWithItsCustomerAndACustomerIsAddedAndMoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lNorthID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES ('NTH', 'North')")
+        Dim lSouthID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES ('STH', 'South')")
+        Dim lZoneID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [ChargeZone] ([Code], [Description]) VALUES ('Z1', 'Zone one')")
+        Dim typRoute As New cls_AreaToArea With {.SenderAreaID = lNorthID, .ReceiverAreaID = lSouthID, .ChargeZoneID = lZoneID, .NumberKMs = 120, .NumberHours = 3, .Customers = New List(Of cls_AreaToAreaCustomer) From {New cls_AreaToAreaCustomer With {.DebtorID = 57}}}
+        Assert.True(clsAreaToArea.InsertAreaToArea(typRoute, typConnection))
+
+        Dim typFound As cls_AreaToArea = clsAreaToArea.GetAreaToAreaCustomer(" WHERE [DebtorID] = 57", typConnection)
+        Assert.Equal(typRoute.ID, typFound.ID)
+        Assert.Equal("STH", typFound._ReceiverAreaCode)
+        Assert.Equal(57L, Assert.Single(typFound.Customers).DebtorID)
+
+        Assert.True(clsAreaToAreaCustomer.InsertAreaToAreaCustomer(New cls_AreaToAreaCustomer With {.AreaToAreaID = typRoute.ID, .DebtorID = 58}, typConnection))
+        Dim lCustomerID As Long = CLng(TransportLastJobsTests.Rows(typConnection, "SELECT [ID] FROM [AreaToAreaCustomer] WHERE [DebtorID] = 58"))
+        Assert.True(clsAreaToAreaCustomer.UpdateAreaToAreaCustomer(New cls_AreaToAreaCustomer With {.ID = lCustomerID, .AreaToAreaID = typRoute.ID, .DebtorID = 59}, typConnection))
+        Assert.Equal("57;59", TransportLastJobsTests.Rows(typConnection, "SELECT [DebtorID] FROM [AreaToAreaCustomer] WHERE [AreaToAreaID] = " & typRoute.ID & " ORDER BY [DebtorID]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentCostKeepsTheTotalGivenUnlessSavedWithTheDatabasesTotal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typCost As New cls_TMS_ConsignmentCost With {.ConsignmentID = 5, .ShippingCost = 100, .LinehaulCost = 50, .Forwarding_OnforwardingReference = ""}
+        Assert.Equal(150D, typCost.CalculateTotalCost())
+        Assert.True(clsConsignmentCost.InsertTMS_ConsignmentCost(typCost, typConnection))
+        Assert.Equal(150.0, clsConsignmentCost.GetTMS_ConsignmentCost(5, False, typConnection).TotalCost)
+
+        ' A local leg added: the plain update keeps the total on the object, the other sums the stored costs.
+        typCost.LocalCost = 25
+        Assert.True(clsConsignmentCost.UpdateTMS_ConsignmentCost(typCost, False, typConnection))
+        Assert.Equal("25|150", TransportLastJobsTests.Rows(typConnection, "SELECT [LocalCost], [TotalCost] FROM [TMS_ConsignmentCost]"))
+        Assert.True(clsConsignmentCost.UpdateTMS_ConsignmentCost_WithTotal(typCost, False, typConnection))
+        Assert.Equal(175.0, clsConsignmentCost.GetTMS_ConsignmentCost(5, False, typConnection).TotalCost)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PickupRequestLineIsSavedAndEdited()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim objLines As New clsCNPickupRequestLine(typConnection)
+        Assert.True(objLines.InsertTMS_CNPickupRequestLine(New cls_TMS_ConsignmentLine With {.ConsignmentID = 3, .LineNumber = 1, .Reference = "", .Description = "Cartons", .Items = 2, .Weight = 40}))
+        Dim typRead As cls_TMS_ConsignmentLine = objLines.GetTMS_CNPickupRequestLine(" WHERE [TMS_CNPickupRequestLine].[ConsignmentID] = 3")
+        Assert.Equal("Cartons", typRead.Description)
+
+        typRead.Items = 3
+        Assert.True(objLines.UpdateTMS_CNPickupRequestLine(typRead))
+
+        Assert.Equal("3|Cartons|3", TransportLastJobsTests.Rows(typConnection, "SELECT [ConsignmentID], [Description], [Items] FROM [TMS_CNPickupRequestLine]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RunsPostcodeManifestRunAndPreTripAnswerAreSavedAndEdited()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsDeliveryRunPostCode.InsertDeliveryRunPostCode(New cls_DeliveryRunPostCode With {.DeliveryRunID = 2, .PostCode = "4000", .Suburb = "Brisbane"}, typConnection))
+        Dim lPostCodeID As Long = CLng(TransportLastJobsTests.Rows(typConnection, "SELECT [ID] FROM [DeliveryRunPostCode]"))
+        Assert.True(clsDeliveryRunPostCode.UpdateDeliveryRunPostCode(New cls_DeliveryRunPostCode With {.ID = lPostCodeID, .DeliveryRunID = 2, .PostCode = "4006", .Suburb = "Fortitude Valley"}, typConnection))
+        Assert.True(clsTMS_ManifestDeliveryRun.InsertTMS_ManifestDeliveryRun(New cls_TMS_ManifestDeliveryRun With {.ManifestID = 4, .DeliveryRunID = 2}, typConnection))
+        Dim lRunID As Long = CLng(TransportLastJobsTests.Rows(typConnection, "SELECT [ID] FROM [TMS_ManifestDeliveryRun]"))
+        Assert.True(clsTMS_ManifestDeliveryRun.UpdateTMS_ManifestDeliveryRun(New cls_TMS_ManifestDeliveryRun With {.ID = lRunID, .ManifestID = 4, .DeliveryRunID = 3}, typConnection))
+        Assert.True(clsPreTripAnswerLine.InsertTMS_PreTripAnswerLine(New cls_TMS_PreTripAnswerLine With {.PreTripAnswerID = 6, .LineNo = 1, .QuestionID = 7, .AnswerValue = 1}, typConnection))
+        Dim lAnswerID As Long = CLng(TransportLastJobsTests.Rows(typConnection, "SELECT [ID] FROM [TMS_PreTripAnswerLine]"))
+        Assert.True(clsPreTripAnswerLine.UpdateTMS_PreTripAnswerLine(New cls_TMS_PreTripAnswerLine With {.ID = lAnswerID, .PreTripAnswerID = 6, .LineNo = 1, .QuestionID = 7, .AnswerValue = 0}, typConnection))
+
+        Assert.Equal("2|4006|Fortitude Valley", TransportLastJobsTests.Rows(typConnection, "SELECT [DeliveryRunID], [PostCode], [Suburb] FROM [DeliveryRunPostCode]"))
+        Assert.Equal("4|3", TransportLastJobsTests.Rows(typConnection, "SELECT [ManifestID], [DeliveryRunID] FROM [TMS_ManifestDeliveryRun]"))
+        Assert.Equal("6|7|0", TransportLastJobsTests.Rows(typConnection, "SELECT [PreTripAnswerID], [QuestionID], [AnswerValue] FROM [TMS_PreTripAnswerLine]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub SubcontractorZoneLineIsSavedAndMovedToAnotherDepot()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTMS_SubcontractorZoneLine.InsertTMS_SubcontractorZoneLine(New cls_TMS_SubcontractorZoneLine With {.SubcontractorZoneID = 2, .PostCodeID = 40, .DepotCode = "BNE"}, typConnection))
+        Dim typRead As cls_TMS_SubcontractorZoneLine = clsTMS_SubcontractorZoneLine.GetTMS_SubcontractorZoneLine(" WHERE [SubcontractorZoneID] = 2", typConnection)
+
+        typRead.DepotCode = "ROK"
+        Assert.True(clsTMS_SubcontractorZoneLine.UpdateTMS_SubcontractorZoneLine(typRead, typConnection))
+
+        Assert.Equal("2|40|ROK", TransportLastJobsTests.Rows(typConnection, "SELECT [SubcontractorZoneID], [PostCodeID], [DepotCode] FROM [TMS_SubcontractorZoneLine]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
