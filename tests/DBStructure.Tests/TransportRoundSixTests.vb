@@ -133,6 +133,20 @@ Public Class TransportRoundSixTests
         Assert.EndsWith("clsPreDeliveryConfirmation_3: M1, Anna", sHistory)
     End Sub
 
+    ''' <summary>An open parent and a ready consignment of two items for receiver 21, the consignment added onto the parent; returns the second item's ID.</summary>
+    Private Shared Function ConsolidateOntoOpenParent(ByVal typConnection As clsConnectionVars, ByRef typParent As cls_TMS_Consignment, ByRef typChild As cls_TMS_Consignment, ByRef lstParents As List(Of clsConsolidatedConsignmentFunction.ParentInfo)) As Long
+        typParent = New cls_TMS_Consignment With {.Consignment_Number = "CN-P", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .IsConsolidatedParent = DBConnector.YesNoType.Yes, .ReceiverID = 21}
+        Assert.True(clsConsignment.InsertConsignment(typParent, typConnection))
+        typChild = New cls_TMS_Consignment With {.Consignment_Number = "CN000001", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .Consignment_Reference = "PO77", .SenderName = "Acme", .ReceiverID = 21}
+        typChild.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 2, .Weight = 40}}
+        Assert.True(clsConsignment.InsertConsignment(typChild, typConnection))
+        Dim lSecondItemID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@p0, 1, 1, 20, 'CN000001-1'), (@p0, 2, 1, 20, 'CN000001-2')", typChild.ConsignmentLines(0).ID)
+        Dim typReceiver As New clsConsolidatedConsignmentFunction.ReceiverInfo With {.ReceiverID = 21, .ReceiverName = "Bolt", .ConsolidatedParentID = typParent.ID}
+        typReceiver.ChildIDs.Add(typChild.ID)
+        Assert.True(clsConsolidatedConsignmentFunction.CreateConsolidatedConsignments(New Dictionary(Of Long, clsConsolidatedConsignmentFunction.ReceiverInfo) From {{21, typReceiver}}, typConnection, lstParents), typConnection.chlHandler.GetMessageHistory())
+        Return lSecondItemID
+    End Function
+
     <Fact>
     Public Sub ReadyConsignmentIsAddedOntoItsReceiversOpenParentWithItsLineAndItems()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
@@ -140,18 +154,10 @@ Public Class TransportRoundSixTests
         Try
             Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
             Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
-            Dim typParent As New cls_TMS_Consignment With {.Consignment_Number = "CN-P", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .IsConsolidatedParent = DBConnector.YesNoType.Yes, .ReceiverID = 21}
-            Assert.True(clsConsignment.InsertConsignment(typParent, typConnection))
-            Dim typChild As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .Consignment_Reference = "PO77", .SenderName = "Acme", .ReceiverID = 21}
-            typChild.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 2, .Weight = 40}}
-            Assert.True(clsConsignment.InsertConsignment(typChild, typConnection))
-            Dim lLineID As Long = typChild.ConsignmentLines(0).ID
-            Dim lSecondItemID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@p0, 1, 1, 20, 'CN000001-1'), (@p0, 2, 1, 20, 'CN000001-2')", lLineID)
-            Dim typReceiver As New clsConsolidatedConsignmentFunction.ReceiverInfo With {.ReceiverID = 21, .ReceiverName = "Bolt", .ConsolidatedParentID = typParent.ID}
-            typReceiver.ChildIDs.Add(typChild.ID)
+            Dim typParent As cls_TMS_Consignment = Nothing, typChild As cls_TMS_Consignment = Nothing
             Dim lstParents As List(Of clsConsolidatedConsignmentFunction.ParentInfo) = Nothing
 
-            Assert.True(clsConsolidatedConsignmentFunction.CreateConsolidatedConsignments(New Dictionary(Of Long, clsConsolidatedConsignmentFunction.ReceiverInfo) From {{21, typReceiver}}, typConnection, lstParents), typConnection.chlHandler.GetMessageHistory())
+            Dim lSecondItemID As Long = ConsolidateOntoOpenParent(typConnection, typParent, typChild, lstParents)
 
             Assert.Equal("CN-P", Assert.Single(lstParents).Number)
             Assert.Equal("1|" & typParent.ID, TransportLastJobsTests.Rows(typConnection, "SELECT [IsConsolidatedChild], [ConsolidatedParentID] FROM [TMS_Consignment] WHERE [ID] = " & typChild.ID))
@@ -159,6 +165,29 @@ Public Class TransportRoundSixTests
             Assert.Equal("PO77 - 1|Cartons-Acme|" & typChild.ID, TransportLastJobsTests.Rows(typConnection, "SELECT [Reference], [Description], [ConsignmentChildID] FROM [TMS_ConsignmentLine] WHERE [ConsignmentID] = " & typParent.ID))
             ' The parent's items point at the child's.
             Assert.Equal("1|" & (lSecondItemID - 1) & ";2|" & lSecondItemID, TransportLastJobsTests.Rows(typConnection, "SELECT I.[ItemNo], I.[ChildCNItemLineID] FROM [TMS_CNItemLine] I JOIN [TMS_ConsignmentLine] L ON L.[ID] = I.[ConsignmentLineID] WHERE L.[ConsignmentID] = " & typParent.ID & " ORDER BY I.[ItemNo]"))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            TransportJobsTests.ClearStatusLists()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChildsEditedLineIsCarriedOntoItsParentWhenSaved()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        TransportJobsTests.ClearStatusLists()
+        Try
+            TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
+            TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
+            Dim typParent As cls_TMS_Consignment = Nothing, typChild As cls_TMS_Consignment = Nothing
+            ConsolidateOntoOpenParent(typConnection, typParent, typChild, Nothing)
+            Dim typEdited As cls_TMS_Consignment = clsConsignment.GetConsignment(typChild.ID, typConnection)
+            typEdited.ConsignmentLines = clsConsignmentLine.GetConsignmentLines(typChild.ID, typConnection)
+
+            typEdited.ConsignmentLines(0).Weight = 55
+            typEdited.ConsignmentLines(0).Description = "Crates"
+            Assert.True(clsConsignment.UpdateConsignment(typEdited, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Assert.Equal("Crates|55|2", TransportLastJobsTests.Rows(typConnection, "SELECT L.[Description], L.[Weight], (SELECT COUNT(*) FROM [TMS_CNItemLine] I WHERE I.[ConsignmentLineID] = L.[ID]) FROM [TMS_ConsignmentLine] L WHERE L.[ConsignmentID] = " & typParent.ID))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             TransportJobsTests.ClearStatusLists()
