@@ -441,4 +441,27 @@ Public Class TransportRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub RegistersFileHasALineForEachConsignmentOfItsInvoices()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sConsignment As String = "INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [SubTotal], [ExtraCharges], [Tax], [Total]) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)"
+        TransportLastJobsTests.Add(typConnection, sConsignment, "CN000001", 11, 100D, 15D, 11.5D, 126.5D)
+        TransportLastJobsTests.Add(typConnection, sConsignment, "CN000002", 11, 50D, 0D, 0D, 50D)
+        TransportLastJobsTests.Add(typConnection, sConsignment, "CN000003", 12, 70D, 0D, 7D, 77D)
+        Dim typHeader As New cls_WELNEVIKRegisterHeader With {.Detail = {New cls_WELNEVIKRegisterDetail With {.InvoiceID = 11}}, .WELNEVIK = New cls_WELNEVIK_File}
+        typHeader.WELNEVIK.Header = {New cls_WELNEVIK_Header With {.InvoiceNo = "INV11", .InvoiceDate = #3/9/2026#, .TotalNetAmount = 165D, .TotalTaxAmount = 11.5D, .TotalGrossAmount = 176.5D, ._InvoiceID = 11}}
+
+        Assert.True(clsWELNEVIKRegister.Build_WELNEVIKFile_Lines(typHeader, typConnection))
+        Assert.True(clsWELNEVIK.GenerateWELNEVIKFile(typHeader.WELNEVIK, "R0001", typConnection))
+
+        ' The invoice's line, then one for each of its consignments (net with extra charges; taxed "S", free "F").
+        Assert.Equal("WELNEVIK_R0001.txt", typHeader.WELNEVIK.Filename_ForExport)
+        Dim sLines() As String = typHeader.WELNEVIK.FileContent.ToString.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(3, sLines.Length)
+        Assert.Equal("NTAU01INV11     20260309000000000016500AUD000000000017650000000000001150", sLines(0))
+        Assert.Equal("NPAU01INV11     20260309CN000001   Z000000000000011500S 1000000000012650AUD", sLines(1))
+        Assert.Equal("NPAU01INV11     20260309CN000002   Z000000000000005000F 1000000000005000AUD", sLines(2))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
