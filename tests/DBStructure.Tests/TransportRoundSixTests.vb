@@ -464,4 +464,28 @@ Public Class TransportRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ChangingABuilderOrReportWarnsOfTheReportsAndFormsOverItAndAFormIsDeletedOnceConfirmed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Orders", .Description = "Customer orders"}
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = "Sales orders", .Description = "Open", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}
+        Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
+        ' The form's layout is kept through OleDb, which the stand-in has not; its row is seeded.
+        Dim lFormID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [DWZ_Form] ([Name], [Description], [Code], [DWZReportID], [TypeID], [ReportItemID], [Active], [DesignFilterString]) VALUES ('Docket', 'Delivery docket', 'DOCKET', @p0, 1, 9, 1, '')", typReport.ID)
+        Dim objCommon As New clsDWZ_Common(typConnection)
+
+        ' Each warning names what may break and is answered with its default, Yes.
+        Assert.True(objCommon.WarnBuilderChanges(typBuilder.ID))
+        Assert.True(objCommon.WarnReportChanges(typReport.ID))
+        Assert.True(objCommon.DeleteDWZForm(lFormID))
+
+        Assert.Equal("0", TransportLastJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [DWZ_Form]"))
+        Dim sHistory() As String = typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(3, sHistory.Length)
+        Assert.EndsWith("clsDWZ_Builder_1: Name: Sales orders, Desc: Open, Name: Docket, Desc: Delivery docket", sHistory(0))
+        Assert.EndsWith("clsDWZ_Report_1: Name: Docket, Desc: Delivery docket", sHistory(1))
+        Assert.EndsWith("clsDWZ_Form_1", sHistory(2))
+    End Sub
+
 End Class
