@@ -488,4 +488,21 @@ Public Class TransportRoundSixTests
         Assert.EndsWith("clsDWZ_Form_1", sHistory(2))
     End Sub
 
+    <Fact>
+    Public Sub PalletLoadSavedWithItsLinesCountsItsPallets()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLoadID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate], [NumPallets]) VALUES ('PL00001', @p0, 0)", #3/2/2026#)
+        Dim typLoad As cls_WMS_PalletLoad = clsPalletLoad.GetWMS_PalletLoad(lLoadID, typConnection)
+        typLoad.CustomerID = 8
+        For Each lPackageID As Long In {5, 6}
+            typLoad.PalletLines.Add(New cls_WMS_PalletLoadLine With {.PalletLoadID = lLoadID, .PackageID = lPackageID})
+        Next
+
+        Assert.True(clsPalletLoad.UpdateWMS_PalletLoad(typLoad, Nothing, Nothing, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal("PL00001|8|2", TransportLastJobsTests.Rows(typConnection, "SELECT [LoadNo], [CustomerID], [NumPallets] FROM [WMS_PalletLoad]"))
+        Assert.Equal("5;6", TransportLastJobsTests.Rows(typConnection, "SELECT [PackageID] FROM [WMS_PalletLoadLine] WHERE [PalletLoadID] = " & lLoadID & " ORDER BY [PackageID]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
