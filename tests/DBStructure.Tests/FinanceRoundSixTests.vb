@@ -1,0 +1,164 @@
+''' <summary>Finance, round 6: invoice run types, a statement's distributed extras, Thai tax of statement extras, cancelled and replaced invoices; on the stand-in database.</summary>
+Public Class FinanceRoundSixTests
+
+    ''' <summary>Clears the process-wide list of installed modules, as the other tests that install one do.</summary>
+    Private Shared Sub ClearModules()
+        GetType(clsModulesInstalled).GetField("_hstModulesInstalled", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>Leaves clsThaiTax_Detail's document and record types to be looked up again (its invoice type at 0 reloads all six), so this database's IDs are not kept for the process's later tests.</summary>
+    Private Shared Sub ClearThaiTaxTypes()
+        GetType(clsThaiTax_Detail).GetField("_lDocRefTypeID_Invoice", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
+    End Sub
+
+    ''' <summary>Saves a manual invoice of 107.00 (100.00 and 7.00 VAT) to the debtor of typOther.</summary>
+    Private Shared Function SavedVATInvoice(ByVal typConnection As clsConnectionVars, ByVal typOther As cls_FMS_InvoiceHeader, ByVal lVAT7ID As Long) As cls_FMS_InvoiceHeader
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = typOther.CustID, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/12/2026#,
+            .SubTotal = 100, .TotalTax = 7, .TotalAmount = 107, .ExchangeRate = 1, .Type_InvCred = typOther.Type_InvCred,
+            .NumField10 = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID}
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .NumField3 = lVAT7ID, .NumField5 = 7, .NumField7 = 107, .LineID = 1, .Notes = "Pallets"}}
+        typInvoice.InvoiceDistributions = {New cls_FMS_InvoiceDistribution With {.GL_AccountID = 41, .Description = "Sales", .Amount = -100},
+                                           New cls_FMS_InvoiceDistribution With {.GL_AccountID = 12, .Description = "Debtors", .Amount = 107}}
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+        Return typInvoice
+    End Function
+
+    <Fact>
+    Public Sub InvoiceRunTypeIsFoundFromItsParameterID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPurchaseCreditID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "PCR").ID
+
+        Assert.Equal(eInvoiceRunType.PurchaseCredit, clsDebtorBAS_Variables.GetRunTypeEnum(lPurchaseCreditID, typConnection))
+        ' An ID that is no run type gives none.
+        Assert.Equal(CType(0, eInvoiceRunType), clsDebtorBAS_Variables.GetRunTypeEnum(lPurchaseCreditID + 1000, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StatementHasADistributedExtraOnlyWhileItsExtraIsDistributed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' In the order BankingTests adds them: clsBankRecVariables keeps the IDs for the process.
+        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
+        Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
+        Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
+        Dim lEnteredID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "ENTERED").ID
+        Dim lDistributedID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "DISTRIBUTED").ID
+        Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
+        clsBankRecVariables.Initialise(typConnection)
+        Dim typExtra As New cls_FMS_ReconciliationExtra With {.BankAccountID = typAccount.ID, .TypeID = lIncomeID, .TranDate = #3/30/2026#, .GLAccountID = 45, .Amount = 12.5, .Description = "Interest", .StatusID = lDistributedID}
+        Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-7", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1012.5, .BankAccountID = typAccount.ID}
+        typStatement.Details = {New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.ReconciliationExtra), .StatementDate = #3/30/2026#, ._ReconciliationExtra = typExtra}}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsBankReconciliation.GetSQL_InsertBankReconciliation(typStatement, typConnection)), typConnection.chlHandler.GetMessageHistory())
+        Dim lStatementID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BankReconciliation]").Rows(0)("ID"))
+        Dim lExtraID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_ReconciliationExtra]").Rows(0)("ID"))
+
+        Assert.True(clsDistributions_BankReconciliation.ExistsDistributedReconcilationExtra(lStatementID, typConnection))
+        Assert.False(clsDistributions_BankReconciliation.ExistsDistributedReconcilationExtra(lStatementID + 1, typConnection))
+        ' Put back to entered (as when its journal is cancelled), the statement has none.
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsReconciliationExtra.GetSQL_UpdateStatus(lExtraID, lEnteredID, typConnection)))
+        Assert.False(clsDistributions_BankReconciliation.ExistsDistributedReconcilationExtra(lStatementID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StatementsExtraEntersItsVATAndItsVATFreePartInTheThaiTaxDetailWithTheThaiGSTModule()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' In the order BankingTests adds them: clsBankRecVariables and clsBankReconciliation keep the IDs for the process.
+        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
+        Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
+        Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
+        Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
+        clsBankRecVariables.Initialise(typConnection)
+        clsBankReconciliation.InitialiseVar(typConnection)
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim lVAT7ID As Long = AddParam(typConnection, "TAX", "VAT7", 7)
+        ' Income of 107.00 with 7.00 VAT, and 20.00 free of VAT.
+        Dim typExtra As New cls_FMS_ReconciliationExtra With {.BankAccountID = typAccount.ID, .TypeID = lIncomeID, .TranDate = #3/30/2026#, .GLAccountID = 45, .Amount = 107, .TaxAmount = 7, .TaxRate = 7,
+            .BAS_CategoryID = lVAT7ID, .BasGSTFreeAmount = 20, .RefCode = "KB", .RefName = "City Bank", .ABN = "0107536000315", .Description = "Interest"}
+        Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-8", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1127, .BankAccountID = typAccount.ID}
+        typStatement.Details = {New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.ReconciliationExtra), .StatementDate = #3/30/2026#, ._ReconciliationExtra = typExtra}}
+        AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAIGST", ICS_Enums.enumICSModules.enumICSThaiGST, 1)
+        Try
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.enumICSThaiGST, typConnection, True))
+
+            Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsBankReconciliation.GetSQL_InsertBankReconciliation(typStatement, typConnection)), typConnection.chlHandler.GetMessageHistory())
+
+            Dim lExtraID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_ReconciliationExtra]").Rows(0)("ID"))
+            Dim dtaTax As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocID], [DocTypeID], [GLPeriodID], [TaxCodeID], [GrossAmount], [TaxAmount], [NetAmount], [TaxIDCode] FROM [ThaiTax_Detail] ORDER BY [ID]")
+            Assert.Equal(2, dtaTax.Rows.Count)
+            Assert.All(dtaTax.Rows.Cast(Of DataRow), Sub(r) Assert.Equal({lExtraID, dicTypes(eDocumentReferenceType.ReconciliationExtra), lPeriodID}, {CLng(r("DocID")), CLng(r("DocTypeID")), CLng(r("GLPeriodID"))}))
+            Assert.Equal(lVAT7ID, CLng(dtaTax.Rows(0)("TaxCodeID")))
+            Assert.Equal({107D, 7D, 100D}, {CDec(dtaTax.Rows(0)("GrossAmount")), CDec(dtaTax.Rows(0)("TaxAmount")), CDec(dtaTax.Rows(0)("NetAmount"))})
+            Assert.Equal({20D, 0D, 20D}, {CDec(dtaTax.Rows(1)("GrossAmount")), CDec(dtaTax.Rows(1)("TaxAmount")), CDec(dtaTax.Rows(1)("NetAmount"))})
+            Assert.Equal("0107536000315", CStr(dtaTax.Rows(0)("TaxIDCode")))
+            ' Thai tax instead of the BAS, never both.
+            Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_Detail]").Rows)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearModules()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CancelledInvoiceEntersItsVATAsCancelledWithTheReason()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order ReceivablesTests adds them: clsInvoiceUpdate keeps their IDs for the process.
+        Dim typBASYear As cls_FMS_BAS_Year = Nothing
+        Dim lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID As Long
+        Dim typOther As cls_FMS_InvoiceHeader = ReceivablesTests.InvoiceToUpdate(typConnection, typBASYear, lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID)
+        Dim typInvoice As cls_FMS_InvoiceHeader = SavedVATInvoice(typConnection, typOther, AddParam(typConnection, "TAX", "VAT7", 7))
+        Dim lReasonID As Long = AddParam(typConnection, "INV_CANCEL_REASON", "Duplicate", 1)
+        AddParam(typConnection, "TRANSLATIONS", "Cancelled", 0)
+        ClearThaiTaxTypes()
+        Try
+            Assert.True(clsThaiTax_Detail.InsertCancelledInvoice(typInvoice.ID, lReasonID, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typTax As cls_ThaiTax_Detail = clsThaiTax_Detail.GetThaiTax_Detail(" WHERE [DocID] = " & typInvoice.ID, typConnection)
+            Assert.Equal(lInvoiceDocTypeID, CLng(typTax.DocTypeID))
+            Assert.Equal(lPeriodID, typTax.GLPeriodID)
+            Assert.Equal(CLng(eThaiTaxStatus.Cancelled), CLng(typTax.Status))
+            Assert.Equal(107.0, CDbl(typTax.GrossAmount))
+            Assert.Equal("Cancelled: Duplicate", typTax.Notes)
+            Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [ThaiTax_Detail]").Rows(0)(0)))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearThaiTaxTypes()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReplacementOfAnInvoiceNotYetUpdatedEntersTheOriginalsVATAsReplaced()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order ReceivablesTests adds them: clsInvoiceUpdate keeps their IDs for the process.
+        Dim typBASYear As cls_FMS_BAS_Year = Nothing
+        Dim lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID As Long
+        Dim typOther As cls_FMS_InvoiceHeader = ReceivablesTests.InvoiceToUpdate(typConnection, typBASYear, lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID)
+        Dim lVAT7ID As Long = AddParam(typConnection, "TAX", "VAT7", 7)
+        Dim typOriginal As cls_FMS_InvoiceHeader = SavedVATInvoice(typConnection, typOther, lVAT7ID)
+        Dim typReplacement As cls_FMS_InvoiceHeader = SavedVATInvoice(typConnection, typOther, lVAT7ID)
+        Dim lReasonID As Long = AddParam(typConnection, "REPLACEMENT_REASON", "Wrong address", 1)
+        AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAITAX", ICS_Enums.enumICSModules.Thai_Tax, 1)
+        ClearThaiTaxTypes()
+        Try
+            Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Thai_Tax, typConnection, True))
+            ' The original was never updated, so its tax rows are not yet in the detail.
+            Dim typDetail As New cls_FMS_ReplacementDetail With {.InvoiceID = typReplacement.ID, .OrigInvoiceID = typOriginal.ID, .OrigUpdated = DBConnector.YesNoType.No, .ReasonID = lReasonID, .ReplacementDate = #3/13/2026#}
+            Assert.True(clsFMS_ReplacementDetail.InsertFMS_ReplacementDetail(typDetail, typConnection))
+
+            Assert.True(clsInvoiceUpdate.GenerateInvoiceUpdate(New List(Of Long) From {typReplacement.ID}, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim dtaTax As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocID], [DocTypeID], [Status], [GrossAmount], [TaxAmount] FROM [ThaiTax_Detail] ORDER BY [ID]")
+            Assert.Equal({typReplacement.ID, typOriginal.ID}, dtaTax.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("DocID"))).ToArray())
+            Assert.Equal({CLng(eThaiTaxStatus.Replacement), CLng(eThaiTaxStatus.Replaced)}, dtaTax.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("Status"))).ToArray())
+            Assert.Equal(lInvoiceDocTypeID, CLng(dtaTax.Rows(1)("DocTypeID")))
+            Assert.Equal({107D, 7D}, {CDec(dtaTax.Rows(1)("GrossAmount")), CDec(dtaTax.Rows(1)("TaxAmount"))})
+            ' The update reports what it posted, and nothing else.
+            Assert.Contains("clsInvoiceUpdate_18", typConnection.chlHandler.GetMessageHistory())
+            Assert.All(typConnection.chlHandler.GetMessageHistory().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries), Sub(sLine) Assert.Contains("clsInvoiceUpdate_18", sLine))
+        Finally
+            ClearModules()
+            ClearThaiTaxTypes()
+        End Try
+    End Sub
+
+End Class
