@@ -11,6 +11,11 @@ Public Class FinanceRoundSixTests
         GetType(clsThaiTax_Detail).GetField("_lDocRefTypeID_Invoice", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
     End Sub
 
+    ''' <summary>Leaves clsCashReceipt's record and document types to be looked up again (its receipt type at 0 reloads them), so this database's IDs are not kept for the process's later tests.</summary>
+    Private Shared Sub ClearReceiptTypes()
+        GetType(clsCashReceipt).GetField("_lDebtorTxnTypeID", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
+    End Sub
+
     ''' <summary>Saves a manual invoice of 107.00 (100.00 and 7.00 VAT) to the debtor of typOther.</summary>
     Private Shared Function SavedVATInvoice(ByVal typConnection As clsConnectionVars, ByVal typOther As cls_FMS_InvoiceHeader, ByVal lVAT7ID As Long) As cls_FMS_InvoiceHeader
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = typOther.CustID, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/12/2026#,
@@ -158,6 +163,42 @@ Public Class FinanceRoundSixTests
         Finally
             ClearModules()
             ClearThaiTaxTypes()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CommittedReceiptPostsItsDiscountAdjustmentAndUnallocatedAmountsToTheDebtorsLedger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lReceiptTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Dim lDiscountTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "DISCOUNT", eDebtorTransactionRecordType.Settlement_Discount)
+        Dim lAdjustmentTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "ADJUSTMENT", eDebtorTransactionRecordType.Adjustment)
+        Dim lUnallocatedCashID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNCASH", eDocumentReferenceType.UnAllocatedCash)
+        Dim lUnallocatedDiscountID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNDISC", eDocumentReferenceType.UnAllocatedDiscount)
+        Dim lUnallocatedAdjustmentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNADJ", eDocumentReferenceType.DebtorUnallocatedAdjustment)
+        Const lPeriodID As Long = 3
+        Dim lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
+        ' 100.00 paid, 5.00 discount and 5.00 adjusted settle the invoice's 110.00; 20.00 more paid on account, with 2.00 of discount and 3.00 of adjustment not yet allocated.
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 120, .UnAllocatedCash = 20, .UnAllocatedDiscount = 2, .UnAllocatedAdjustment = 3,
+            .PaymentReference = "EFT 44", .ExchangeRate = 1, ._CustomerCode = "D001", ._CustomerName = "Acme Stores"}
+        typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 100, .DiscountAllowed = 5, .Adjustments = 5,
+                              ._DebtorID = lDebtorID, ._OpeningBalance = 110, ._OriginalAmount = 110, ._OriginalDate = #3/10/2026#, ._DueDate = #4/9/2026#}}
+        ClearReceiptTypes()
+        Try
+            Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCashReceipt.GetSQL_InsertCashReceipt(typReceipt, True, lPeriodID, typConnection)), typConnection.chlHandler.GetMessageHistory())
+
+            Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID], [TransactionTypeID], [TransactionAmount], [ClosingBalanceAmount] FROM [FMS_DebtorTransaction] WHERE [DebtorID] = @ID AND [ID] > 1 ORDER BY [ID]", New Hashtable From {{"@ID", lDebtorID}})
+            Dim sRows() As String = dtaLedger.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", CLng(r("DocumentTypeID")), CLng(r("TransactionTypeID")), CDec(r("TransactionAmount")).ToString("0.00"), CDec(r("ClosingBalanceAmount")).ToString("0.00"))).ToArray()
+            Assert.Equal({String.Join(" ", lInvoiceDocTypeID, lReceiptTypeID, "-100.00", "10.00"), String.Join(" ", lInvoiceDocTypeID, lDiscountTypeID, "-5.00", "5.00"), String.Join(" ", lInvoiceDocTypeID, lAdjustmentTypeID, "-5.00", "0.00"),
+                          String.Join(" ", lUnallocatedCashID, lReceiptTypeID, "-20.00", "-20.00"), String.Join(" ", lUnallocatedDiscountID, lReceiptTypeID, "-2.00", "-2.00"), String.Join(" ", lUnallocatedAdjustmentID, lReceiptTypeID, "-3.00", "-3.00")}, sRows)
+            Assert.Equal(-25.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearReceiptTypes()
         End Try
     End Sub
 
