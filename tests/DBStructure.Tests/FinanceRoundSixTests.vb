@@ -202,4 +202,42 @@ Public Class FinanceRoundSixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ThaiTaxRowEnteredByHandIsCorrectedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTax As New cls_ThaiTax_Detail With {.GLPeriodID = 3, .TaxCategory = 1, .TaxCodeID = 11, .GrossAmount = 107, .NetAmount = 100, .TaxAmount = 7, .Percentage = 7, .DocTypeID = 4, .DocID = 9,
+            .DocDate = #3/12/2026#, .TxnDate = #3/12/2026#, .RefCode = "D001", .RefName = "Acme Stores", .TaxIDCode = "0107536000315", .Claimable = DBConnector.YesNoType.Yes, .Status = eThaiTaxStatus.Normal}
+        Assert.True(clsThaiTax_Detail.InsertThaiTax_Detail(typTax, typConnection))
+        Dim typRead As cls_ThaiTax_Detail = clsThaiTax_Detail.GetThaiTax_Detail(" WHERE [DocID] = 9", typConnection)
+        Assert.Equal(107.0, CDbl(typRead.GrossAmount))
+        typRead.GrossAmount = 214 : typRead.NetAmount = 200 : typRead.TaxAmount = 14 : typRead.Notes = "Two pallets"
+
+        Assert.True(clsThaiTax_Detail.UpdateThaiTax_Detail(typRead, typConnection))
+
+        typRead = clsThaiTax_Detail.GetThaiTax_Detail(typRead.ID, typConnection)
+        Assert.Equal({214.0, 200.0, 14.0}, {CDbl(typRead.GrossAmount), CDbl(typRead.NetAmount), CDbl(typRead.TaxAmount)})
+        Assert.Equal("Two pallets", typRead.Notes)
+        Assert.Equal("0107536000315", typRead.TaxIDCode)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [ThaiTax_Detail]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PostingWrittenToTheDebtorsAndTheCreditorsLedgerIsReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDebtorTxn As New cls_DebtorTransaction With {.TransactionTypeID = 21, .DocumentTypeID = 22, .DocumentReferenceID = 9, .DebtorID = 7, .OriginalDate = #3/10/2026#, .RecordDate = #3/10/2026#,
+            .TransactionDate = #3/10/2026#, .DueDate = #4/9/2026#, .TransactionAmount = 110, .OriginalAmount = 110, .ClosingBalanceAmount = 110, .GLPeriodID = 3}
+        Dim typCreditorTxn As New cls_CreditorTransaction With {.TransactionTypeID = 31, .DocumentTypeID = 32, .DocumentReferenceID = 9, .CreditorID = 8, .OriginalDate = #3/5/2026#, .RecordDate = #3/5/2026#,
+            .TransactionDate = #3/5/2026#, .DueDate = #4/4/2026#, .TransactionAmount = 55, .OriginalAmount = 55, .ClosingBalanceAmount = 55, .GLPeriodID = 3}
+
+        Assert.True(clsDebtorTransaction.InsertDebtorTransaction(typDebtorTxn, typConnection))
+        Assert.True(clsCreditorTransaction.InsertCreditorTransaction(typCreditorTxn, typConnection))
+
+        Dim typDebtorRead As cls_DebtorTransaction = clsDebtorTransaction.GetDebtorTransaction(22, 9, #3/10/2026#, typConnection)
+        Assert.Equal({7.0, 110.0, 21.0}, {CDbl(typDebtorRead.DebtorID), typDebtorRead.TransactionAmount, CDbl(typDebtorRead.TransactionTypeID)})
+        Dim typCreditorRead As cls_CreditorTransaction = clsCreditorTransaction.GetCreditorTransaction(32, 9, #3/5/2026#, typConnection)
+        Assert.Equal({8.0, 55.0, 31.0}, {CDbl(typCreditorRead.CreditorID), CDbl(typCreditorRead.TransactionAmount), CDbl(typCreditorRead.TransactionTypeID)})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
