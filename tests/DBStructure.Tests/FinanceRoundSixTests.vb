@@ -240,4 +240,38 @@ Public Class FinanceRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub GLMatrixScreenListsAMatrixsEntriesUnderItsTablesColumns()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "MEL")
+        Dim lStockID As Long = LedgerTests.AddGLAccount(typConnection, "1300")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('W4', 'Dandenong')"))
+        Dim lWarehouseID As Long = typConnection.dbcConnector.Identity()
+        ' The matrix is keyed by warehouse (its description shown) and gives a location and an account.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField3], [TextField4]) VALUES ('MATRIX_TABLE', 'WAREHOUSE', 'Warehouse', 'WMS_Warehouse', 'Description')"))
+        Dim lWarehouseTableID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [FlagField1], [FlagField2]) VALUES ('GL_MATRIX_NAME', 'STOCK', 'Stock', @Table, 1, 1)", New Hashtable From {{"@Table", lWarehouseTableID}}))
+        Dim lMatrixNameID As Long = typConnection.dbcConnector.Identity()
+        Dim typMatrix As New cls_GLMatrix
+        With typMatrix.GLMatrix
+            .GLMatrixCodeID = lMatrixNameID
+            .GLMatrixTableTypeID_1 = lWarehouseTableID
+            .GLMatrixTableID_1 = lWarehouseID
+            .GLMatrixDetail = New cls_GLMatrixDetail With {.AccountID = lStockID, .LocationID = lLocationID, .Active = DBConnector.YesNoType.Yes}
+        End With
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsGLMatrix.InsertGLMatrix(typMatrix, typConnection)), typConnection.chlHandler.GetMessageHistory())
+        Dim grdGrid As New ICSGrid.DBGrid
+
+        clsGLMatrix_Listing.SetGrid_GLMatrixTable(grdGrid, lMatrixNameID, True, typConnection)
+
+        Dim rowEntry As DataRow = Assert.Single(CType(grdGrid.DataSource, DataSet).Tables(grdGrid.DataMember).Rows)
+        Assert.Equal({"Dandenong", "1300 - 1300", "MEL - MEL"}, {CStr(rowEntry("TableDesc1")), CStr(rowEntry("Account")), CStr(rowEntry("Location"))})
+        ' The warehouse column is headed by its table's name, with the location and account shown and no cost centre.
+        Dim lstHeaders As List(Of String) = grdGrid.TableStyles(0).GridColumnStyles.Cast(Of System.Windows.Forms.DataGridColumnStyle).Where(Function(c) c.Width > 0).Select(Function(c) c.MappingName).ToList()
+        Assert.Contains("TableDesc1", lstHeaders)
+        Assert.DoesNotContain("CostCentre", lstHeaders)
+        Assert.Equal("Warehouse", grdGrid.TableStyles(0).GridColumnStyles("TableDesc1").HeaderText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
