@@ -697,9 +697,9 @@ Public Class clsGLMatrix_Listing
             sFrom &= " [FMS_GL_CostCentre] AS [CostCentreTable] " & vbNewLine
             sFrom &= " ON GLMD.CostCentreID = [CostCentreTable].ID " & vbNewLine
             sFrom &= " LEFT JOIN " & vbNewLine
-            sFrom &= " [FMS_GL_Location_ML] AS [CostCentreTable_ML] " & vbNewLine
+            sFrom &= " [FMS_GL_CostCentre_ML] AS [CostCentreTable_ML] " & vbNewLine
             sFrom &= " ON ( "
-            sFrom &= "      CostCentreTable.ID = [CostCentreTable_ML].GL_LocationID "
+            sFrom &= "      CostCentreTable.ID = [CostCentreTable_ML].GL_CostCentreID "
             sFrom &= "      AND "
             sFrom &= "      [CostCentreTable_ML].[LanguageID] = " & sysInfo.CurrentLanguageID & " "
             sFrom &= " )" & vbNewLine

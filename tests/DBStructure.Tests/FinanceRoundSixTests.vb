@@ -241,36 +241,48 @@ Public Class FinanceRoundSixTests
     End Sub
 
     <Fact>
-    Public Sub GLMatrixScreenListsAMatrixsEntriesUnderItsTablesColumns()
+    Public Sub GLMatrixScreenListsAMatrixsEntriesUnderItsTablesColumnsInTheUsersLanguage()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "MEL")
+        AddParam(typConnection, "SYS_PREFERENCES", "LANGCOMBO", 0, 1)
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "SYD")
         Dim lStockID As Long = LedgerTests.AddGLAccount(typConnection, "1300")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_CostCentre] ([Code], [Description]) VALUES ('ADM', 'ADM')"))
+        Dim lCostCentreID As Long = typConnection.dbcConnector.Identity()
+        ' The location's and the cost centre's names in language 2.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Location_ML] ([GL_LocationID], [LanguageID], [Code], [Description]) VALUES (@ID, 2, 'SYD', 'Sydney Buero')", New Hashtable From {{"@ID", lLocationID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_CostCentre_ML] ([GL_CostCentreID], [LanguageID], [Code], [Description]) VALUES (@ID, 2, 'ADM', 'Verwaltung')", New Hashtable From {{"@ID", lCostCentreID}}))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('W4', 'Dandenong')"))
         Dim lWarehouseID As Long = typConnection.dbcConnector.Identity()
-        ' The matrix is keyed by warehouse (its description shown) and gives a location and an account.
+        ' The matrix is keyed by warehouse (its description shown) and gives a location, an account and a cost centre.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField3], [TextField4]) VALUES ('MATRIX_TABLE', 'WAREHOUSE', 'Warehouse', 'WMS_Warehouse', 'Description')"))
         Dim lWarehouseTableID As Long = typConnection.dbcConnector.Identity()
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [FlagField1], [FlagField2]) VALUES ('GL_MATRIX_NAME', 'STOCK', 'Stock', @Table, 1, 1)", New Hashtable From {{"@Table", lWarehouseTableID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [FlagField1], [FlagField2], [FlagField3]) VALUES ('GL_MATRIX_NAME', 'STOCK', 'Stock', @Table, 1, 1, 1)", New Hashtable From {{"@Table", lWarehouseTableID}}))
         Dim lMatrixNameID As Long = typConnection.dbcConnector.Identity()
         Dim typMatrix As New cls_GLMatrix
         With typMatrix.GLMatrix
             .GLMatrixCodeID = lMatrixNameID
             .GLMatrixTableTypeID_1 = lWarehouseTableID
             .GLMatrixTableID_1 = lWarehouseID
-            .GLMatrixDetail = New cls_GLMatrixDetail With {.AccountID = lStockID, .LocationID = lLocationID, .Active = DBConnector.YesNoType.Yes}
+            .GLMatrixDetail = New cls_GLMatrixDetail With {.AccountID = lStockID, .LocationID = lLocationID, .CostCentreID = lCostCentreID, .Active = DBConnector.YesNoType.Yes}
         End With
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsGLMatrix.InsertGLMatrix(typMatrix, typConnection)), typConnection.chlHandler.GetMessageHistory())
         Dim grdGrid As New ICSGrid.DBGrid
-
-        clsGLMatrix_Listing.SetGrid_GLMatrixTable(grdGrid, lMatrixNameID, True, typConnection)
+        ' The calling program keeps the handler's language and its own in step.
+        Dim iLanguageID As Integer = Mod_GlobalVariables.sysInfo.CurrentLanguageID
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        Mod_GlobalVariables.sysInfo.CurrentLanguageID = 2
+        Try
+            clsGLMatrix_Listing.SetGrid_GLMatrixTable(grdGrid, lMatrixNameID, True, typConnection)
+        Finally
+            Mod_GlobalVariables.sysInfo.CurrentLanguageID = iLanguageID
+            typConnection.chlHandler.Language.CurrentLanguageID = 1
+        End Try
 
         Dim rowEntry As DataRow = Assert.Single(CType(grdGrid.DataSource, DataSet).Tables(grdGrid.DataMember).Rows)
-        Assert.Equal({"Dandenong", "1300 - 1300", "MEL - MEL"}, {CStr(rowEntry("TableDesc1")), CStr(rowEntry("Account")), CStr(rowEntry("Location"))})
-        ' The warehouse column is headed by its table's name, with the location and account shown and no cost centre.
-        Dim lstHeaders As List(Of String) = grdGrid.TableStyles(0).GridColumnStyles.Cast(Of System.Windows.Forms.DataGridColumnStyle).Where(Function(c) c.Width > 0).Select(Function(c) c.MappingName).ToList()
-        Assert.Contains("TableDesc1", lstHeaders)
-        Assert.DoesNotContain("CostCentre", lstHeaders)
+        Assert.Equal({"Dandenong", "1300 - 1300", "SYD - Sydney Buero", "ADM - Verwaltung"}, {CStr(rowEntry("TableDesc1")), CStr(rowEntry("Account")), CStr(rowEntry("Location")).Trim(), CStr(rowEntry("CostCentre")).Trim()})
+        ' The warehouse column is headed by its table's name.
         Assert.Equal("Warehouse", grdGrid.TableStyles(0).GridColumnStyles("TableDesc1").HeaderText)
+        Assert.True(grdGrid.TableStyles(0).GridColumnStyles("CostCentre").Width > 0)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
