@@ -283,6 +283,14 @@ Public Class FinanceRoundSixTests
         ' The warehouse column is headed by its table's name.
         Assert.Equal("Warehouse", grdGrid.TableStyles(0).GridColumnStyles("TableDesc1").HeaderText)
         Assert.True(grdGrid.TableStyles(0).GridColumnStyles("CostCentre").Width > 0)
+        ' The screen's other two grids: the matrix names, and the chosen warehouse's entries.
+        Dim grdNames As New ICSGrid.DBGrid, grdDetail As New ICSGrid.DBGrid
+        clsGLMatrix_Listing.SetTableStyle_GLMatrixName(grdNames, typConnection)
+        clsGLMatrix_Listing.SetGrid_GLMatrixName(grdNames, True, typConnection)
+        Assert.Equal("STOCK", CStr(Assert.Single(CType(grdNames.DataSource, DataSet).Tables(grdNames.DataMember).Rows)("Code")))
+        clsGLMatrix_Listing.SetTableStyle_Detail(grdDetail, typConnection)
+        clsGLMatrix_Listing.SetGrid_Detail(True, grdDetail, lWarehouseTableID, lWarehouseID, lMatrixNameID, typConnection)
+        Assert.Equal(lLocationID, CLng(Assert.Single(CType(grdDetail.DataSource, DataSet).Tables(grdDetail.DataMember).Rows)("LocationID")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
