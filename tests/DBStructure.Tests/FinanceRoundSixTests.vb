@@ -16,6 +16,11 @@ Public Class FinanceRoundSixTests
         GetType(clsCashReceipt).GetField("_lDebtorTxnTypeID", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
     End Sub
 
+    ''' <summary>Leaves clsCreditorPayment's record and document types to be looked up again (its payment type at 0 reloads them), so this database's IDs are not kept for the process's later tests.</summary>
+    Private Shared Sub ClearPaymentTypes()
+        GetType(clsCreditorPayment).GetField("_lCreditorTxnTypeID_Payment", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
+    End Sub
+
     ''' <summary>Saves a manual invoice of 107.00 (100.00 and 7.00 VAT) to the debtor of typOther.</summary>
     Private Shared Function SavedVATInvoice(ByVal typConnection As clsConnectionVars, ByVal typOther As cls_FMS_InvoiceHeader, ByVal lVAT7ID As Long) As cls_FMS_InvoiceHeader
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = typOther.CustID, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/12/2026#,
@@ -292,6 +297,39 @@ Public Class FinanceRoundSixTests
         clsGLMatrix_Listing.SetGrid_Detail(True, grdDetail, lWarehouseTableID, lWarehouseID, lMatrixNameID, typConnection)
         Assert.Equal(lLocationID, CLng(Assert.Single(CType(grdDetail.DataSource, DataSet).Tables(grdDetail.DataMember).Rows)("LocationID")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CommittedSupplierPaymentPostsItsAdjustmentAndUnallocatedAmountsToTheCreditorsLedger()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+        AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
+        Dim lPaymentTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
+        Dim lAdjustmentTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "ADJUSTMENT", eCreditorTransactionRecordType.Adjustments)
+        Dim lUnallocatedPaymentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNPAY", eDocumentReferenceType.UnAllocated_Payment)
+        Dim lUnallocatedAdjustmentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNADJ", eDocumentReferenceType.CreditorUnallocatedAdjustment)
+        Const lPeriodID As Long = 3
+        Dim lCreditorID As Long
+        Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
+        ' 100.00 paid and 10.00 adjusted settle the invoice's 110.00; 20.00 more paid on account and 3.00 adjusted, not yet allocated (the screen keeps these as negative amounts, as the payment's distribution reads them).
+        Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/20/2026#, .CreditorID = lCreditorID, .TotalAmount = 120, .UnAllocatedCash = -20, .UnAllocatedAdjustment = -3, .PaymentReference = "EFT 8", .ExchangeRate = 1}
+        typPayment.Details = {New cls_FMS_CreditorPaymentsLines With {.DocRefTypeID = lInvoiceDocTypeID, .DocRefID = typInvoice.ID, .AmountPaid = 100, .Adjustments = 10,
+                              ._OpeningBalance = 110, ._ClosingBalance = 10, ._OriginalAmount = 110, ._OriginalDate = #3/5/2026#, ._DueDate = #4/4/2026#}}
+        ClearPaymentTypes()
+        Try
+            Assert.True(clsCreditorPayment.InsertCreditorPayment(typPayment, True, lPeriodID, typConnection) > 0, typConnection.chlHandler.GetMessageHistory())
+
+            Dim dtaLedger As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID], [TransactionTypeID], [TransactionAmount], [ClosingBalanceAmount] FROM [FMS_CreditorTransaction] WHERE [CreditorID] = @ID AND [ID] > 1 ORDER BY [ID]", New Hashtable From {{"@ID", lCreditorID}})
+            Dim sRows() As String = dtaLedger.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", CLng(r("DocumentTypeID")), CLng(r("TransactionTypeID")), CDec(r("TransactionAmount")).ToString("0.00"), CDec(r("ClosingBalanceAmount")).ToString("0.00"))).ToArray()
+            Assert.Equal({String.Join(" ", lInvoiceDocTypeID, lPaymentTypeID, "-100.00", "10.00"), String.Join(" ", lInvoiceDocTypeID, lAdjustmentTypeID, "-10.00", "0.00"),
+                          String.Join(" ", lUnallocatedPaymentID, lPaymentTypeID, "-20.00", "-20.00"), String.Join(" ", lUnallocatedAdjustmentID, lPaymentTypeID, "-3.00", "-3.00")}, sRows)
+            Assert.Equal(-23.0, clsCreditor.GetCreditor(lCreditorID, typConnection).CurrentBalance)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ClearPaymentTypes()
+        End Try
     End Sub
 
 End Class
