@@ -332,4 +332,29 @@ Public Class FinanceRoundSixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PromptPaymentsTaxedLinesEnterTheBASPeriodOfItsDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' First, as the other BAS tests add it: clsBAS_Calendar keeps the open status for the process.
+        Dim typBASYear As cls_FMS_BAS_Year = TaxTests.AddBASQuarter(typConnection)
+        Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
+        ' A saved payment of 110.00 to a plumber: 110.00 of repairs with 10.00 GST, and 5.00 of stamps with no tax code.
+        Dim typPayment As New cls_FMS_PromptPayment With {.PayeeName = "Quick Plumbing", .PaymentDate = #3/12/2026#, .Amount = 115}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [PaymentDate], [Amount]) VALUES ('PP0001', 'Quick Plumbing', '2026-03-12', 115)"))
+        typPayment.ID = typConnection.dbcConnector.Identity()
+        For Each oLine In {New With {.Amount = 110D, .GST = 10D, .Tax = lGSTID}, New With {.Amount = 5D, .GST = 0D, .Tax = 0L}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_PromptPaymentLine] ([PromptPaymentID], [Amount], [GSTAmount], [BASCategoryID]) VALUES (@ID, @Amount, @GST, @Tax)",
+                                                           New Hashtable From {{"@ID", typPayment.ID}, {"@Amount", oLine.Amount}, {"@GST", oLine.GST}, {"@Tax", oLine.Tax}}))
+        Next
+
+        Assert.True(clsPromptPaymentDist.InsertBASDetail(typPayment, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim rowBAS As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [BASPeriodID], [BASCategoryID], [DocTypeID], [DocID], [GrossAmount], [NetAmount], [GSTAmount], [RefName] FROM [FMS_BAS_Detail]").Rows)
+        Assert.Equal({typBASYear.BAS_Calendar(2).ID, lGSTID, typPayment.ID}, {CLng(rowBAS("BASPeriodID")), CLng(rowBAS("BASCategoryID")), CLng(rowBAS("DocID"))})
+        Assert.Equal(clsParamVar.GetClass(typConnection, "BAS_DOCUMENT_TYPE", ManageParameters.ReturnTypes.Code, "PP").ID, CLng(rowBAS("DocTypeID")))
+        Assert.Equal({110D, 100D, 10D}, {CDec(rowBAS("GrossAmount")), CDec(rowBAS("NetAmount")), CDec(rowBAS("GSTAmount"))})
+        Assert.Equal("Quick Plumbing", CStr(rowBAS("RefName")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
