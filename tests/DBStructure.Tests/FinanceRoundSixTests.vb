@@ -357,4 +357,26 @@ Public Class FinanceRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PaymentsLinesAreReadWithTheInvoiceEachPaysAndItsFirstPosting()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        Dim lCreditorID As Long
+        Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lCreditorID)
+        ' Payment 5 pays 60.00 of the invoice; payment 6 pays something else.
+        For Each lHeaderID As Long In {5, 6}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid], [WithholdingTaxAmount], [Adjustments], [PaymentReference]) VALUES (@Header, @Type, @Doc, 60, 0, 0, 'EFT 9')",
+                                                           New Hashtable From {{"@Header", lHeaderID}, {"@Type", lInvoiceDocTypeID}, {"@Doc", If(lHeaderID = 5, typInvoice.ID, 0L)}}))
+        Next
+
+        Dim typLine As cls_FMS_CreditorPaymentsLines = Assert.Single(clsCreditorPaymentsLines.GetCreditorPaymentsLinesDetails(5, typConnection))
+
+        Assert.Equal({typInvoice.ID, 5L}, {typLine.DocRefID, typLine.CreditorPaymentsHeaderID})
+        Assert.Equal(60D, typLine.AmountPaid)
+        Assert.Equal({110.0, 1.0}, {typLine._OriginalAmount, CDbl(typLine._OrigExchangeRate)})
+        Assert.Equal("SUP-881", typLine._Reference)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
