@@ -457,6 +457,7 @@ Public Class clsPreInvoice_ServiceCharge
       ' Get ServiceCharge Data Class
       typServiceCharge = clsServiceCharge.GetWMS_ServiceCharge(" WHERE [ID] = " & lID, typConnection, False)
       clsServiceChargeLine.GetLines(typServiceCharge, True, typConnection)
+      clsServiceCharge.PopulateCustomer(typServiceCharge, typConnection)
       ' ServiceCharges not ready don't get selected for invoice
       If typServiceCharge.StatusID <> clsWMS_Variables._lServChargeFinStatusID_ReadyForInvoice Then Exit Sub
 

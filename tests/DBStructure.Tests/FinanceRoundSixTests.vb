@@ -379,4 +379,46 @@ Public Class FinanceRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ServiceChargeReadyForInvoiceBecomesADetailedPreInvoiceOfItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order PreInvoiceTests adds them: clsWMS_Variables keeps their IDs for the process.
+        Dim lReadyID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "READY", 3)
+        AddParam(typConnection, "SERVICE_CHARGE_STATUS", "PREINV", 4)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('TRANSLATIONS', 'Extra Charge', 'Extra Charge')"))
+        Dim lUOMID As Long = AddParam(typConnection, "UOM", "PLT", 0)
+        Dim lHandlingID As Long = AddParam(typConnection, "SERVICE_CHARGE_TYPE", "HANDLING", 0)
+        clsWMS_Variables.Initialise(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        ' SC0001 (60.00 and 6.00 tax, handling of 40.00 and 20.00) is ready for invoice; SC0002 is not.
+        For Each sNo As String In {"SC0001", "SC0002"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ServiceCharge] ([ServiceChargeNo], [DebtorID], [WarehouseID], [ChargeDate], [CustomerReference], [SubTotal], [Tax], [ChargeTotal], [Notes], [StatusID]) VALUES (@No, @DebtorID, 2, '2026-03-20', 'PO 88', 60, 6, 66, 'Pallet handling', @StatusID)",
+                                                           New Hashtable From {{"@No", sNo}, {"@DebtorID", lDebtorID}, {"@StatusID", If(sNo = "SC0001", lReadyID, 0L)}}))
+        Next
+        For Each dTotal As Decimal In {40D, 20D}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ServiceChargeLine] ([ServiceChargeID], [ChargeTypeID], [UOMID], [ChargeQuantity], [ChargeRate], [LineTotal], [Tax], [Notes]) VALUES (1, @TypeID, @UOMID, @Qty, 2, @Total, @Tax, 'Handling')",
+                                                           New Hashtable From {{"@TypeID", lHandlingID}, {"@UOMID", lUOMID}, {"@Qty", dTotal / 2}, {"@Total", dTotal}, {"@Tax", dTotal / 10}}))
+        Next
+        Dim dtvCharges As New DataView(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [WMS_ServiceCharge] ORDER BY [ID]"))
+        Dim typDebtor As cls_Debtor = clsDebtor.GetDebtor(lDebtorID, typConnection, True)
+        Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "WMS").ID
+        Dim typInvoice As cls_FMS_PreInvoiceHeader = Nothing
+
+        clsPreInvoice_ServiceCharge.SetPreInvoice_Detail(lRunTypeID, 1, typDebtor, typInvoice, dtvCharges, 0, typConnection)
+
+        Assert.Equal({lRunTypeID, 1L, lDebtorID}, {CLng(typInvoice.NumField10), typInvoice.Type_InvCred, typInvoice.CustID})
+        Assert.Equal(("D007", "Acme Stores"), (typInvoice.CustCode, typInvoice.CustName))
+        Assert.Equal(("SC0001", 66.0, DBConnector.YesNoType.No), (typInvoice.TextField1, CDbl(typInvoice.TotalAmount), typInvoice.ConsolidateInv))
+        Assert.Equal({40.0, 20.0}, typInvoice.InvoiceLines.Select(Function(l) CDbl(l.Amount)).ToArray())
+        Assert.Equal({20.0, 10.0}, typInvoice.InvoiceLines.Select(Function(l) CDbl(l.NumField4)).ToArray())
+        Assert.All(typInvoice.InvoiceLines, Sub(l) Assert.Equal("Extra Charge", l.TextField1))
+        Assert.Equal({1L}, typInvoice._DocumentID.Select(Function(d) CLng(d)).ToArray())
+        ' A charge not ready for invoice leaves the pre-invoice as it was.
+        Dim typBefore As cls_FMS_PreInvoiceHeader = typInvoice
+        clsPreInvoice_ServiceCharge.SetPreInvoice_Detail(lRunTypeID, 1, typDebtor, typInvoice, dtvCharges, 1, typConnection)
+        Assert.Same(typBefore, typInvoice)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
