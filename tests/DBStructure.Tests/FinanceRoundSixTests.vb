@@ -421,4 +421,31 @@ Public Class FinanceRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub JournalsTaxIsPutOnItsGSTAccountInTheFirstDistributionLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim lGSTID As Long = LedgerTests.AddGLAccount(typConnection, "2200")
+        ' The journal screen's distribution grid with an expense line of 100.00 entered, and its browse box for accounts.
+        Dim grdGrid As New ICSGrid.StdGrid With {.BindingContext = New System.Windows.Forms.BindingContext}
+        Dim dtvLines As DataView = clsJournalDetail.GetJournalDetail_Dataview(0, typConnection)
+        Dim rowExpense As DataRow = dtvLines.Table.NewRow()
+        rowExpense("GL_AccountID") = 61 : rowExpense("Amount") = 100D
+        dtvLines.Table.Rows.Add(rowExpense)
+        grdGrid.DataSource = dtvLines
+
+        clsJournalFunction.SetTaxToGLDistribution(grdGrid, New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = typConnection.chlHandler}, lLocationID, lGSTID, 10D, New clsAccount, typConnection)
+
+        Assert.Equal(2, dtvLines.Count)
+        Dim rowTax As DataRowView = dtvLines(0)
+        Assert.Equal({lGSTID, lLocationID}, {CLng(rowTax("GL_AccountID")), CLng(rowTax("GL_LocationID"))})
+        Assert.Equal(("HO", "2200"), (CStr(rowTax("GL_Location")), CStr(rowTax("GL_AcctNo"))))
+        Assert.Equal(10D, CDec(rowTax("Amount")))
+        Assert.Equal(61L, CLng(dtvLines(1)("GL_AccountID")))
+        ' A changed tax total changes the same line.
+        clsJournalFunction.SetTaxToGLDistribution(grdGrid, New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = typConnection.chlHandler}, lLocationID, lGSTID, 12D, New clsAccount, typConnection)
+        Assert.Equal((2, 12D), (dtvLines.Count, CDec(dtvLines(0)("Amount"))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
