@@ -448,4 +448,22 @@ Public Class FinanceRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub LedgerEnquiriesOfferTheirRecordTypesInTheirOrderToTick()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
+        AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
+        Dim lstDebtorTypes As New System.Windows.Forms.CheckedListBox With {.BindingContext = New System.Windows.Forms.BindingContext}
+        Dim lstCreditorTypes As New System.Windows.Forms.CheckedListBox With {.BindingContext = New System.Windows.Forms.BindingContext}
+
+        Assert.True(clsDebtorTransaction.FillRecordTypesToCheckListbox(lstDebtorTypes, typConnection))
+        Assert.True(clsCreditorTransaction.FillRecordTypesToCheckListbox(lstCreditorTypes, typConnection))
+
+        Assert.Equal({"INVOICE", "RECEIPT"}, lstDebtorTypes.Items.Cast(Of Object).Select(Function(o) lstDebtorTypes.GetItemText(o)).ToArray())
+        Assert.Equal(CDec(eDebtorTransactionRecordType.Invoice), CDec(CType(lstDebtorTypes.Items(0), DataRowView)(lstDebtorTypes.ValueMember)))
+        Assert.Equal({"PAYMENT"}, lstCreditorTypes.Items.Cast(Of Object).Select(Function(o) lstCreditorTypes.GetItemText(o)).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
