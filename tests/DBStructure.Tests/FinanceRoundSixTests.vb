@@ -466,4 +466,32 @@ Public Class FinanceRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CustomerAndSupplierScreensShowWhichDocumentsGoByWhichMethod()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
+        Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
+        Dim lAccountsID As Long = AddParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 1)
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}
+        typDebtor.DebtorCommsDetails = {New cls_DebtorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID, .EmailTypeID = lAccountsID}}
+        Dim typCreditor As New cls_Creditor With {.Code = "C010", .Name = "Fresh Produce"}
+        typCreditor.CreditorCommsDetails = {New cls_CreditorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID, .EmailTypeID = lAccountsID}}
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
+        Assert.True(clsCreditor.InsertCreditor(typCreditor, typConnection))
+        Dim grdDebtor As New ICSGrid.StdGrid With {.BindingContext = New System.Windows.Forms.BindingContext}
+        Dim grdCreditor As New ICSGrid.StdGrid With {.BindingContext = New System.Windows.Forms.BindingContext}
+
+        Call New clsDebtorCommsDetails().SetTableStyle(grdDebtor, typConnection)
+        clsDebtorCommsDetails.SetGrid(grdDebtor, typDebtor.ID, typConnection)
+        Call New clsCreditorCommsDetails().SetTableStyle(grdCreditor, typConnection)
+        clsCreditorCommsDetails.SetGrid(grdCreditor, typCreditor.ID, typConnection)
+
+        For Each grdGrid As ICSGrid.StdGrid In {grdDebtor, grdCreditor}
+            Assert.Equal(1, grdGrid.Rows_Count)
+            Assert.Equal("INVOICES", grdGrid.Item(0, grdGrid.ColIndex("ExportMailingType")).ToString())
+            Assert.Equal(lEmailID, CLng(grdGrid.Item(0, grdGrid.ColIndex("DeliveryMethodID"))))
+        Next
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
