@@ -494,4 +494,18 @@ Public Class FinanceRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SupplierInvoicesDistributionLineAndContainerAreAddedOneAtATime()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Assert.True(clsCreditorInvoiceDistribution.InsertFMS_CreditorInvoiceDist(New cls_FMS_CreditorInvoiceDist With {.CreditorInvoiceID = 9, .GL_AccountID = 61, .GL_LocationID = 2, .Description = "Freight", .Amount = 100}, typConnection))
+        Assert.True(clsCreditorInvoiceContainer.InsertFMS_CreditorInvoiceContainer(New cls_FMS_CreditorInvoiceContainer With {.CreditorInvoiceID = 9, .ManifestID = 4, .ContainerNo = "MSKU1234567"}, typConnection))
+
+        Dim typDist As cls_FMS_CreditorInvoiceDist = clsCreditorInvoiceDistribution.Populate_FMS_CreditorInvoiceDist(typConnection.dbcConnector.GetDataSet(clsCreditorInvoiceDistribution.GetSQL_FMS_CreditorInvoiceDist(9, typConnection)), typConnection)
+        Assert.Equal((61L, "Freight", 100.0), (typDist.GL_AccountID, typDist.Description, CDbl(typDist.Amount)))
+        Dim typContainer As cls_FMS_CreditorInvoiceContainer = Assert.Single(clsCreditorInvoiceContainer.GetCreditorInvoiceContainers_GenericList(9, typConnection))
+        Assert.Equal((4L, "MSKU1234567"), (typContainer.ManifestID, typContainer.ContainerNo))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
