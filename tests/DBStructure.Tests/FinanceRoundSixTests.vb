@@ -508,4 +508,30 @@ Public Class FinanceRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub InvoiceEmailTakesTheAttachmentsItsDebtorAsksForAndTheDebtorsLogo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        ' The debtor wants the consignment list with its invoices, not the summary, and has a 3 x 2 logo.
+        Dim bytLogo() As Byte
+        Using bmpLogo As New System.Drawing.Bitmap(3, 2), stmLogo As New IO.MemoryStream
+            bmpLogo.Save(stmLogo, System.Drawing.Imaging.ImageFormat.Png)
+            bytLogo = stmLogo.ToArray()
+        End Using
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [AttachConnoteListToInvoiceEmail], [AttachInvoiceSummary], [Logo]) VALUES ('D001', 'Acme Stores', 1, 0, @Logo)", New Hashtable From {{"@Logo", bytLogo}}))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = lDebtorID, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/10/2026#, .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110, .ExchangeRate = 1}
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1, .Notes = "Pallets"}}
+        typInvoice.InvoiceDistributions = {}
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.True(clsDebtor.AttachConsignmentListWithInvoiceForEmailing(typInvoice.ID, typConnection))
+        Assert.False(clsDebtor.AttachInvoiceSummaryWithInvoiceForEmailing(typInvoice.ID, typConnection))
+        Using imgLogo As System.Drawing.Image = clsDebtor.GetDebtorLogo(CInt(lDebtorID), typConnection)
+            Assert.Equal(New System.Drawing.Size(3, 2), imgLogo.Size)
+        End Using
+        Assert.Null(clsDebtor.GetDebtorLogo(CInt(lDebtorID) + 1, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
