@@ -111,9 +111,8 @@ Partial Public Class clsBatchCard
 
                         If typLine._ProductGroupID = -1 Then typLine._ProductGroupID = clsProduct.GetProductGroupID(typLine.ProductID, typConnection)
 
-                        ' The line counts as consumable only when its product group's Code
-                        ' parameter is 1.
-                        bIsConsumable = clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ReturnTypes.Code, typLine._ProductGroupID, ReturnTypes.ID, False, False) = 1
+                        ' The line counts as consumable when its product group's FlagField5 is 1.
+                        bIsConsumable = Val(clsParamVar.GetValue(typConnection, "PRODUCT_GROUP", ReturnTypes.ID, typLine._ProductGroupID, ReturnTypes.FlagField5, False, False)) = 1
                     Else
                         bIsConsumable = False
                         If bNeedsIdealBatching Then

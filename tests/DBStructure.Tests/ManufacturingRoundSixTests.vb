@@ -1,0 +1,39 @@
+Imports DBConnector
+
+''' <summary>Manufacturing jobs of round 6: pick parts without consumables, cost lists, work centres of master batches and more, on the stand-in database.</summary>
+Public Class ManufacturingRoundSixTests
+
+    <Fact>
+    Public Sub PickPartsOfABatchCardLeaveOutItsConsumablePackaging()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
+        Dim lLabel As Long = FormulaTests.SeedProduct(typConnection, "LABEL"), lTin As Long = FormulaTests.SeedProduct(typConnection, "TIN")
+        ' Labels are of a consumable product group (FlagField5), tins of another group.
+        Dim lConsumables As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "CONSUMABLE", 0)
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [FlagField5] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lConsumables}}))
+        Dim lPackaging As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "PACKAGING", 0)
+        Assert.True(dbc.ExecSQL("UPDATE [Product] SET [ProductGroupID] = @Group WHERE [ID] = @ID", New Hashtable From {{"@Group", lConsumables}, {"@ID", lLabel}}))
+        Assert.True(dbc.ExecSQL("UPDATE [Product] SET [ProductGroupID] = @Group WHERE [ID] = @ID", New Hashtable From {{"@Group", lPackaging}, {"@ID", lTin}}))
+        Dim lKG As Long = CLng(dbc.GetDataSet("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lPaint).Tables(0).Rows(0)(0))
+        ' 100 of paint: 60 resin and 40 solvent in one mix, packed in a labelled tin.
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .MixHeading = YesNoType.Yes, .MixName = "Mix"})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lResin, .Quantity = 60, .UOMID = lKG})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 3, .ParentID = 1, .SortingPosition = 3, .ProductID = lSolvent, .Quantity = 40, .UOMID = lKG})
+        For Each lPack As Long In {lTin, lLabel}
+            typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = typFormula.FormulaLines.Count + 1, .TopLevel = 1, .SortingPosition = typFormula.FormulaLines.Count + 1, .ProductID = lPack, .ParentProductID = lPaint, .Quantity = 1, .UOMID = lKG, .IsPackaging = YesNoType.Yes})
+        Next
+        typFormula.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lPaint, .IsDefault = 1})
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+        ' A card of 100 paint with its formula, as the pick job hands one in.
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 100, .FormulaQty = 100, .UOMID = lKG, .FormulaID = typFormula.ID, .WarehouseID = 3,
+                                                   .Formula = clsFormula.GetFML_Formula(typFormula.ID, typConnection), .BatchCardMaterials = {}}
+
+        Dim dtvParts As DataView = clsBatchCard.GetPickJobPartsList(typCard, True, 99, clsFML_Wastage.GetFML_WastageLinesForFormula(typFormula.ID, typConnection), True, typConnection)
+
+        Assert.Equal({"RESIN", "SOLVENT", "TIN"}, dtvParts.Cast(Of DataRowView).Select(Function(r) clsProduct.GetProduct(typConnection, CLng(r("ProductID"))).Code).OrderBy(Function(s) s).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
