@@ -36,4 +36,34 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CostListOfAMadeProductShowsItsFormulaCosts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lTin As Long = FormulaTests.SeedProduct(typConnection, "TIN")
+        Assert.True(dbc.ExecSQL("UPDATE [Product] SET [MakeItem] = 1, [PrincipalID] = -1, [Active] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lPaint}}))
+        For Each oCost In {New With {.ID = lPaint, .Cost = 4D}, New With {.ID = lResin, .Cost = 2D}, New With {.ID = lTin, .Cost = 0.5D}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice], [MaterialCost]) VALUES (@ProductID, '2026-01-01T00:00:00', @Cost, @Cost)", New Hashtable From {{"@ProductID", oCost.ID}, {"@Cost", oCost.Cost}}))
+        Next
+        ' A base batch of 100 paint takes 60 resin and 100 tins.
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lResin, .Quantity = 60})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .TopLevel = 1, .SortingPosition = 2, .ProductID = lTin, .Quantity = 100, .IsPackaging = YesNoType.Yes})
+        typFormula.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lPaint, .IsDefault = 1})
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+
+        Using prgProgress As New System.Windows.Forms.ProgressBar, lblProgress As New System.Windows.Forms.Label
+            Dim dtvCosts As DataView = clsMFG_CostUpdate.GetProductCosts(New cls_MFG_CostUpdateCriteria With {.CostDate = #3/1/2027#, .FormulaMode = True, .NumDigitsRounding = 3}, prgProgress, lblProgress, typConnection)
+
+            Dim rowPaint As DataRowView = Assert.Single(dtvCosts.Cast(Of DataRowView))
+            Assert.Equal("PAINT", rowPaint("ProductCode").ToString)
+            Assert.Equal(4D, CDec(rowPaint("CurrTotalCost")))
+            Assert.Equal(1.2D, CDec(rowPaint("TheorMaterialCost")))
+            Assert.Equal(0.5D, CDec(rowPaint("TheorPackagingCost")))
+            Assert.Equal(1.7D, CDec(rowPaint("TheorTotalCost")))
+            Assert.Equal(prgProgress.Maximum, prgProgress.Value)
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
