@@ -66,4 +66,27 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub WorkCentresOfAMasterBatchAreItsOwnThenThoseItsCardsArePlannedOn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
+        ' The formula may also be made on MIX2. The master batch is of the formula on MIX1; its first card is planned on MIX1, the second on MIX2.
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX2", .Description = "Mixing 2", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(New cls_FML_FMWorkCentre With {.FormulaID = typMaster.BatchLines(0).FormulaID, .WorkCentreID = typCentre.ID}, typConnection))
+        Dim dtCentres As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ID], [WorkCentreID] FROM [FML_FMWorkCentre] ORDER BY [ID]").Tables(0)
+        typMaster.FMWorkCentreID = CLng(dtCentres.Rows(0)("ID"))
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        For i As Integer = 0 To 1
+            Assert.True(clsBatchCardPlan.InsertFML_BatchCardPlan(New cls_FML_BatchCardPlan With {.BatchCardID = typMaster.BatchLines(i).ID, .WarehouseID = 3, .WorkCentreID = CLng(dtCentres.Rows(i)("WorkCentreID")),
+                                                                                                 .BatchDateTime = #2/1/2027 8:00:00 AM#, .ShiftStartDate = #2/1/2027 8:00:00 AM#, .DurationHours = 1, .Quantity = 100}, typConnection))
+        Next
+
+        Dim lstCentres As List(Of cls_FML_FMWorkCentre) = clsFMWorkCentre.GetFMWorkCentresFromMasterBatch(typMaster, typConnection)
+
+        Assert.Equal(dtCentres.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("ID"))).ToArray, lstCentres.Select(Function(c) c.ID).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
