@@ -89,4 +89,21 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CycleLineAndVariantAreAddedToASavedCycleOnTheirOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineID As Long = ProductionLineTests.SeedProductionLine(typConnection, "LINE1")
+        Dim typCycle As New cls_MFG_ProductionLineCycle With {.ProductLineID = lLineID, .Revision = 1}
+        Assert.True(clsMFG_ProductionLineCycle.SaveMFG_ProductionLineCycle(typCycle, typConnection))
+
+        Assert.True(clsMFG_ProductionLineCycleLine.InsertMFG_ProductionLineCycleLines(New cls_MFG_ProductionLineCycleLine With {.ProductLineCycleID = typCycle.ID, .ProductionLineID = lLineID, .ProductGroupID = 4, .Qty = 3, .Position = 1}, typConnection))
+        Dim typLine As cls_MFG_ProductionLineCycleLine = Assert.Single(clsMFG_ProductionLineCycleLine.GetMFG_ProductionLineCycleLinesList(" WHERE [ProductLineCycleID] = " & typCycle.ID, typConnection))
+        Assert.True(clsMFG_ProductionLineCycleVariant.InsertMFG_ProductionLineCycleVariant(New cls_MFG_ProductionLineCycleVariant With {.ProductLineCycleLineID = typLine.ID, .ProductID = 8, .BOMID = 7, .Qty = 3, .Position = 1}, typConnection))
+
+        Assert.Equal(3, typLine.Qty)
+        Dim typVariant As cls_MFG_ProductionLineCycleVariant = Assert.Single(clsMFG_ProductionLineCycleVariant.GetMFG_ProductionLineCycleVariantList(" WHERE [ProductLineCycleLineID] = " & typLine.ID, typConnection))
+        Assert.Equal(7, typVariant.BOMID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
