@@ -206,8 +206,10 @@ Public Class clsQA_Answer
         Try
             Dim sSQL As String = ""
             sSQL = GetSQL_QA_Answer(lTimeZoneID, sSearchClause, typConnection)
-            ' Only the first row of the result is used.
-            typAnswer = Populate_QA_Answer(typConnection.dbcConnector.GetDataSet(sSQL), bGetImage, typConnection, 0)
+            ' Only the first row of the result is used. The statement leaves the image out, so
+            ' it is read on its own.
+            typAnswer = Populate_QA_Answer(typConnection.dbcConnector.GetDataSet(sSQL), False, typConnection, 0)
+            If bGetImage And typAnswer.ID > 0 Then typAnswer.SignatureImage = GetPreTripAnswerImage(typAnswer.ID, typConnection)
         Catch excError As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, excError, MsgBoxStyle.Critical)
         End Try

@@ -106,4 +106,26 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnswerIsReadInItsTimeZoneWithItsSignature()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TimeZone] ([Code], [Description], [TimeZoneID], [Offset], [DSTUsedFlag]) VALUES ('QLD', 'Brisbane', 'E. Australia Standard Time', 10, 0)"))
+        Dim lZoneID As Long = dbc.Identity
+        Dim arrSignature As Byte()
+        Using bmpSignature As New System.Drawing.Bitmap(4, 2), stmImage As New IO.MemoryStream
+            bmpSignature.Save(stmImage, System.Drawing.Imaging.ImageFormat.Png)
+            arrSignature = stmImage.ToArray
+        End Using
+        ' Answered at 06:00 in Brisbane, kept in UTC.
+        Assert.True(dbc.ExecSQL("INSERT INTO [QA_Answer] ([QuestionSetID], [VehicleTypeID], [AnswerTime], [SignatureImage]) VALUES (3, 4, '2026-03-01T20:00:00', @Image)", New Hashtable From {{"@Image", arrSignature}}))
+
+        Dim typAnswer As cls_QA_Answer = clsQA_Answer.GetQA_Answer(lZoneID, " WHERE [ID] = " & dbc.Identity, True, typConnection)
+
+        Assert.Equal(#2026-03-02 06:00#, typAnswer.AnswerTime)
+        Assert.Equal(3L, typAnswer.QuestionSetID)
+        Assert.Equal(4, typAnswer.SignatureImage.Width)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
