@@ -128,4 +128,52 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub MasterBatchSchedulesAreClearedAfterTheUserAgreesAndTheGridReloaded()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' A master batch scheduled on the day shift, as MasterBatchTests schedules one.
+        Dim typShift As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 8:00:00 AM#, .EndTime = #1/1/1900 4:30:00 PM#, .BreakMinutes = 30, .Active = YesNoType.Yes,
+            .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typShift, typConnection))
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin, typConnection.dbcConnector.Identity)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        Dim typPlanner As New clsMasterBatchPlanning(eBatchSchedulingContents.MasterBatchLevel, typConnection) With {.MasterBatchID = typMaster.ID, .ScheduleType = eBatchSchedulingType.PlanOverManyDaysLeaveCurrent, .DatePossibleStart = #2/1/2027#}
+        Assert.True(typPlanner.AllocateMasterBatchSchedule(typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' The user is asked before the schedules go, and answers Yes.
+        Assert.True(typPlanner.ClearSchedules(True, typConnection))
+
+        Assert.EndsWith("clsMasterBatchPlanning_1: M0001", typConnection.chlHandler.GetMessageHistory().Trim)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_BatchCardPlan]").Tables(0).Rows.Count)
+        Using grdSchedules As New ICSGrid.XtraDBGrid
+            Assert.True(typPlanner.LoadSchedulesToGrid(grdSchedules, typConnection))
+            Assert.Equal(0, CType(grdSchedules.DataSource, DataView).Count)
+        End Using
+        Assert.Equal(1, typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+    End Sub
+
+    <Fact>
+    Public Sub PlanningBufferHoldsTheUnavailableDaysFromTheStartDayAndTheProductGroupIsFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each sDay As String In {"2027-01-31T00:00:00", "2027-02-01T14:00:00", "2027-02-03T00:00:00"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [UnavailableDates] ([WarehouseID], [DateDayUnavail], [WorkCentreID], [ShiftID], [UnavailReasonID], [PercentDayUnavail], [EnteredByID], [LastUserID], [Active], [TypeID], [SenderDepotID], [ReceiverDepotID], [DebtorID], [SenderReceiverID]) VALUES (0, @Day, 0, 0, 0, 100, 0, 0, 1, 1, 0, 0, 0, 0)",
+                                                           New Hashtable From {{"@Day", sDay}}))
+        Next
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "PAINTS", 0)
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [ProductGroupID] = @Group WHERE [ID] = @ID", New Hashtable From {{"@Group", lGroupID}, {"@ID", lPaint}}))
+        Dim typPlanner As New clsMasterBatchPlanning(eBatchSchedulingContents.MasterBatchLevel, typConnection)
+
+        ' From Monday 1 February: its afternoon counts, Sunday does not.
+        Dim sdBuffer As SortedDictionary(Of Date, List(Of cls_UnavailableDates)) = typPlanner.FillUnavailableDateBuffer(#2/1/2027 9:00:00 AM#, typConnection)
+
+        Assert.Equal({#2/1/2027 2:00:00 PM#, #2/3/2027#}, sdBuffer.Keys.ToArray)
+        Dim lFoundGroupID As Long
+        Assert.Equal("PAINTS", clsMasterBatchPlanning.GetProductGroupCode(lPaint, lFoundGroupID, typConnection))
+        Assert.Equal(lGroupID, lFoundGroupID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
