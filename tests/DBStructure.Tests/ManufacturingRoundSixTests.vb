@@ -176,4 +176,34 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PlanningHelpersReadStartDatesAndProceduresAndDropUnsavedPlansFromTheBuffer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        Dim typCard As cls_FML_BatchCard = typMaster.BatchLines(0)
+
+        Assert.Equal(#2/1/2027#, clsPlanningCommon.GetScheduledStartDate(typMaster, typConnection))
+        Assert.Equal(#2/1/2027#, clsPlanningCommon.GetScheduledStartDate(typCard, typConnection))
+        ' A procedure is read once into the buffer, then served from it.
+        Dim sdProcedures As SortedDictionary(Of Long, cls_FML_Procedure) = Nothing
+        Dim typProcedure As cls_FML_Procedure = clsPlanningCommon.GetProcedureFromBuffer(typCard.ProcedureID, sdProcedures, typConnection)
+        Assert.Equal(typCard.ProcedureID, typProcedure.ID)
+        Assert.Same(typProcedure, clsPlanningCommon.GetProcedureFromBuffer(typCard.ProcedureID, sdProcedures, typConnection))
+        ' The buffer's new plan (ID 0) and fixed one (ID -1) of the card go; the saved one (ID 5) stays.
+        Dim dtvBuffer As DataView = typConnection.dbcConnector.GetDataView("SELECT * FROM [FML_BatchCardPlan] WHERE 0 = 1")
+        For Each lID As Long In {0, -1, 5}
+            Dim drwPlan As DataRow = dtvBuffer.Table.NewRow
+            drwPlan("ID") = lID
+            drwPlan("BatchCardID") = typCard.ID
+            dtvBuffer.Table.Rows.Add(drwPlan)
+        Next
+        clsPlanningCommon.RevertBufferCurrentSchedules(dtvBuffer, False, typConnection, typCard.ID)
+        Assert.Equal({-1L, 5L}, dtvBuffer.Cast(Of DataRowView).Select(Function(r) CLng(r("ID"))).ToArray)
+        clsPlanningCommon.RevertBufferCurrentSchedules(dtvBuffer, True, typConnection, typCard.ID)
+        Assert.Equal({5L}, dtvBuffer.Cast(Of DataRowView).Select(Function(r) CLng(r("ID"))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
