@@ -206,4 +206,87 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub WorkCentreBinAndShiftAreAddedChangedAndRemovedOnTheirOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+
+        ' Its materials come from bin A1 of warehouse MAIN and go to A2, later to A3.
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('MAIN', 'Main')"))
+        Dim lWarehouseID As Long = dbc.Identity
+        Dim lBins As New List(Of Long)
+        For Each sBin As String In {"A1", "A2", "A3"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES (@Code, @WarehouseID)", New Hashtable From {{"@Code", sBin}, {"@WarehouseID", lWarehouseID}}))
+            lBins.Add(dbc.Identity)
+        Next
+        Assert.True(clsWorkCentreBins.InsertMFG_WorkCentreBins(New cls_MFG_WorkCentreBins With {.WorkCentreID = typCentre.ID, .WarehouseID = lWarehouseID, .Ranking = 1, .BinLocationFromID = lBins(0), .BinLocationToID = lBins(1)}, typConnection))
+        Dim typBin As cls_MFG_WorkCentreBins = clsWorkCentreBins.GetMFG_WorkCentreBins(dbc.Identity, typConnection)
+        Assert.Equal("A1", typBin._BinLocationFromCode)
+        typBin.BinLocationToID = lBins(2)
+        Assert.True(clsWorkCentreBins.UpdateMFG_WorkCentreBins(typBin, typConnection))
+        Assert.Equal("A3", clsWorkCentreBins.GetMFG_WorkCentreBins(typBin.ID, typConnection)._BinLocationToCode)
+        Assert.True(clsWorkCentreBins.Delete_MFG_WorkCentreBins(typBin.ID, typConnection))
+        Assert.Equal(0L, clsWorkCentreBins.GetMFG_WorkCentreBins(typBin.ID, typConnection).ID)
+
+        Assert.True(clsWorkCentreShift.InsertMFG_WorkCentreShift(New cls_MFG_WorkCentreShift With {.WorkCentreID = typCentre.ID, .ShiftID = 5, .Preference = 1}, typConnection))
+        Dim typShift As cls_MFG_WorkCentreShift = clsWorkCentreShift.GetMFG_WorkCentreShift(" WHERE [WorkCentreID] = " & typCentre.ID, typConnection)
+        typShift.Preference = 2
+        Assert.True(clsWorkCentreShift.UpdateMFG_WorkCentreShift(typShift, typConnection))
+        Assert.Equal(2, clsWorkCentreShift.GetMFG_WorkCentreShift(" WHERE [MFG_WorkCentreShift].[ID] = " & typShift.ID, typConnection).Preference)
+        Assert.Equal(5L, typShift.ShiftID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProcedureFinishedProductFormulaCostAndProcedureHistoryAreWrittenOnTheirOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+
+        Assert.True(clsProcedureFinProduct.InsertFML_ProcedureFinProduct(New cls_FML_ProcedureFinProduct With {.ProcedureID = 4, .ProductID = 9, .NumberOfPersons = 2, .UnitsPerHour = 100, .UnitsPerShift = 800}, typConnection))
+        Dim typFinProduct As cls_FML_ProcedureFinProduct = clsProcedureFinProduct.GetFML_ProcedureFinProduct(dbc.Identity, typConnection)
+        typFinProduct.UnitsPerHour = 120
+        Assert.True(clsProcedureFinProduct.UpdateFML_ProcedureFinProduct(typFinProduct, typConnection))
+        Assert.Equal(120.0, clsProcedureFinProduct.GetFML_ProcedureFinProduct(typFinProduct.ID, typConnection).UnitsPerHour)
+        Assert.Equal(9L, typFinProduct.ProductID)
+
+        Assert.True(clsFormulaCost.InsertFML_FormulaCost(New cls_FML_FormulaCost With {.FormulaID = 4, .CostID = 2, .CostValue = 1.5, .ParentProductID = 9}, typConnection))
+        Dim typCost As cls_FML_FormulaCost = clsFormulaCost.GetFML_FormulaCost(" WHERE [FormulaID] = 4", typConnection)
+        typCost.CostValue = 1.75
+        Assert.True(clsFormulaCost.UpdateFML_FormulaCost(typCost, typConnection))
+        Assert.Equal(1.75, clsFormulaCost.GetFML_FormulaCost(" WHERE [FML_FormulaCost].[ID] = " & typCost.ID, typConnection).CostValue)
+
+        Assert.True(clsProcedureHistory.InsertFML_ProcedureHistory(New cls_FML_ProcedureHistory With {.ProcedureID = 4, .Action = 2, .UserID = 7, .LogWhen = #3/1/2027 9:30:00 AM#}, typConnection))
+        Dim typHistory As cls_FML_ProcedureHistory = clsProcedureHistory.GetFML_ProcedureHistory(dbc.Identity, typConnection)
+        Assert.Equal(4L, typHistory.ProcedureID)
+        Assert.Equal(#3/1/2027 9:30:00 AM#, typHistory.LogWhen)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub QALinesAndOptionsAreAddedAndChangedOnTheirOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+
+        Assert.True(clsQA_PropertyValueLine.InsertQA_PropertyValueLine(New cls_QA_PropertyValueLine With {.PropertyValueID = 3, .MasterPropertyID = QATests.SaveMasterProperty(typConnection, "Clarity", 1), .LineNo = 1, .ValueText = "Clear", .ValueNumber = 7.5}, typConnection))
+        Dim typValueLine As cls_QA_PropertyValueLine = clsQA_PropertyValueLine.GetQA_PropertyValueLine(" WHERE [PropertyValueID] = 3", typConnection)
+        typValueLine.ValueText = "Cloudy"
+        Assert.True(clsQA_PropertyValueLine.UpdateQA_PropertyValueLine(typValueLine, typConnection))
+        Assert.Equal("Cloudy", clsQA_PropertyValueLine.GetQA_PropertyValueLine(" WHERE PVL.[ID] = " & typValueLine.ID, typConnection).ValueText)
+        Assert.Equal(7.5, typValueLine.ValueNumber)
+
+        Assert.True(clsQA_AnswerLine.InsertQA_AnswerLine(New cls_QA_AnswerLine With {.PreTripAnswerID = 6, .LineNo = 1, .QuestionID = 7, .AnswerValue = 1}, typConnection))
+        Dim lAnswerLineID As Long = dbc.Identity
+        Assert.True(clsQA_AnswerLine.UpdateQA_AnswerLine(New cls_QA_AnswerLine With {.ID = lAnswerLineID, .PreTripAnswerID = 6, .LineNo = 1, .QuestionID = 7, .AnswerValue = 0, .ManualEditFlag = 1}, typConnection))
+        Dim rowAnswer As DataRow = dbc.GetDataSet("SELECT [AnswerValue], [ManualEditFlag], [GPSAnswerValue] FROM [QA_AnswerLine] WHERE [ID] = " & lAnswerLineID).Tables(0).Rows(0)
+        Assert.Equal({0L, 1L, -1L}, {CLng(rowAnswer(0)), CLng(rowAnswer(1)), CLng(rowAnswer(2))})
+
+        Assert.True(clsQAQuestionMultipleChoice.InsertQA_QuestionMultipleChoice(New cls_QA_QuestionMultipleChoice With {.QuestionID = 7, .DisplayOrder = 1, .OptionText = "Yes", .CorrectFlag = 1}, typConnection))
+        Dim typOption As cls_QA_QuestionMultipleChoice = clsQAQuestionMultipleChoice.GetQA_QuestionMultipleChoice(dbc.Identity, typConnection)
+        Assert.Equal("Yes", typOption.OptionText)
+        Assert.Equal(1, typOption.CorrectFlag)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
