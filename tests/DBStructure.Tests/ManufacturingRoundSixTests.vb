@@ -289,4 +289,26 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BatchPickJobBatchBinAndFinishedProductAreAddedAndChangedOnTheirOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+
+        Assert.True(clsBatchPickJobBatchBin.InsertFML_BatchPickJobBatchBin(New cls_FML_BatchPickJobBatchBin With {.BatchPickJobID = 2, .BatchPickJobLineID = 3, .SerialBatch = "R1", .BinLocationID = 4, .Quantity = 10, .SOHQuantity = 10,
+                                                                                                               .UseByDate = #6/1/2027#, .MfgDate = #1/1/2027#}, typConnection))
+        Dim typBatchBin As cls_FML_BatchPickJobBatchBin = clsBatchPickJobBatchBin.GetFML_BatchPickJobBatchBin(" WHERE [FML_BatchPickJobBatchBin].[BatchPickJobID] = 2", typConnection)
+        typBatchBin.Quantity = 8
+        Assert.True(clsBatchPickJobBatchBin.UpdateFML_BatchPickJobBatchBin(typBatchBin, typConnection))
+        Assert.Equal(8.0, CDbl(dbc.GetDataSet("SELECT [Quantity] FROM [FML_BatchPickJobBatchBin] WHERE [ID] = " & typBatchBin.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("R1", typBatchBin.SerialBatch)
+
+        Assert.True(clsBatchPickJobFinProd.InsertFML_BatchPickJobFinProd(New cls_FML_BatchPickJobFinProd With {.BatchPickJobID = 2, .ProductID = 9, .ProdAltUOMID = 5, .PickQty = 4, .SOHPickQty = 48}, typConnection))
+        Dim typFinProduct As cls_FML_BatchPickJobFinProd = clsBatchPickJobFinProd.GetFML_BatchPickJobFinProd(dbc.Identity, typConnection)
+        typFinProduct.PickQty = 5
+        Assert.True(clsBatchPickJobFinProd.UpdateFML_BatchPickJobFinProd(typFinProduct, typConnection))
+        Assert.Equal(5.0, clsBatchPickJobFinProd.GetFML_BatchPickJobFinProd(typFinProduct.ID, typConnection).PickQty)
+        Assert.Equal(48.0, typFinProduct.SOHPickQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
