@@ -311,4 +311,26 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub JobStepIsAddedAndChangedOnItsOwnAndTheStepsListedByPosition()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewReleasedJob(typConnection, lFrame, lTube)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Dim clsProcesses As New clsMFGJobProcess(typConnection)
+        Dim lScrew As Long = MfgJobTests.SeedProduct(typConnection, "SCREW")
+
+        ' A job step carries its job in BOMID.
+        Assert.True(clsProcesses.InsertMFG_JobProcess(New cls_MFG_BOMProcess With {.BOMID = typJob.ID, .ParentID = 1, .ProductID = lScrew, .Quantity = 8, .SOHQuantity = 8, .SortingPosition = 2}))
+        Dim lMaxPosition As Long
+        Dim typScrews As cls_MFG_BOMProcess = CType(clsProcesses.GetJobProcesses(typJob.ID, lMaxPosition)(2L), cls_MFG_BOMProcess)
+        typScrews.Quantity = 6
+        Assert.True(clsProcesses.UpdateMFG_JobProcess(typScrews))
+
+        Dim slsSteps As SortedList = clsProcesses.GetJobProcesses(typJob.ID, lMaxPosition)
+        Assert.Equal({lFrame, lTube, lScrew}, slsSteps.Values.Cast(Of cls_MFG_BOMProcess).Select(Function(p) p.ProductID).ToArray)
+        Assert.Equal(6.0, CDbl(CType(slsSteps(2L), cls_MFG_BOMProcess).Quantity))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
