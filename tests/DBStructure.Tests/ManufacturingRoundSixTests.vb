@@ -333,4 +333,22 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BatchCardCompletionIsAddedChangedAndFoundOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT")
+
+        Assert.True(clsBatchCardCompletion.InsertFML_BatchCardCompletion(New cls_FML_BatchCardCompletion With {.BatchCardID = 5, .ProductID = lPaint, .WarehouseID = 3, .EstimatedQty = 200, .ActualQty = 60,
+                                                                                                             .CompletionDate = #1/6/2027 10:00:00 AM#, .SerialBatch = "B0001"}, typConnection))
+        Dim typCompletion As cls_FML_BatchCardCompletion = clsBatchCardCompletion.GetFML_BatchCardCompletion(" WHERE [FML_BatchCardCompletion].[BatchCardID] = 5", typConnection)
+        typCompletion.ActualQty = 70
+        Assert.True(clsBatchCardCompletion.UpdateFML_BatchCardCompletion(typCompletion, typConnection))
+
+        Dim typRead As cls_FML_BatchCardCompletion = clsBatchCardCompletion.GetFML_BatchCardCompletion(" WHERE [FML_BatchCardCompletion].[ID] = " & typCompletion.ID, typConnection)
+        Assert.Equal(70.0, CDbl(typRead.ActualQty))
+        Assert.Equal("B0001", typRead.SerialBatch)
+        Assert.Equal(#1/6/2027 10:00:00 AM#, typRead.CompletionDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
