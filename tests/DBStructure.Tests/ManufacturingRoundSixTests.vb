@@ -351,4 +351,35 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PickJobLinesShowTheStockInTheirUnitWithoutTheJobsOwnCommitment()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
+        Dim lFrame As Long = MfgJobTests.SeedProduct(typConnection, "FRAME"), lTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled))
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        ' Tubes come in boxes of 4; 10 boxes are to be picked.
+        Dim lBox As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "BOX", 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([PrincipalID], [ProductID], [UOMID], [ConversionQty]) VALUES (-1, @Tube, @Box, 4)", New Hashtable From {{"@Tube", lTube}, {"@Box", lBox}}))
+        Dim typPick As New cls_MFG_PickJob With {.JobID = typJob.ID, ._JobNumber = typJob.JobNumber, .WarehouseID = 3, .PickDate = #3/2/2027#, .PickQty = 10,
+                                              .StatusID = CLng(clsPickJobStatusVar.GetValue(eBatchPickJobStatus.PickGenerated, typConnection))}
+        typPick.PickJobLines.Add(New cls_MFG_PickJobLine With {.LineNumber = "1", .ProductID = lTube, .ProductUOMID = dbc.Identity, .Quantity = 10, .SOHQuantity = 40})
+        Assert.True(New clsPickJob(typConnection).InsertMFG_PickJob(typPick, False, False, typConnection))
+        ' 100 tubes in stock, 40 of them committed to this job and 20 to others.
+        Assert.True(dbc.ExecSQL("DELETE FROM [WMS_ProdWH] WHERE [ProductID] = @Tube", New Hashtable From {{"@Tube", lTube}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty], [CommittedQty], [MFGCommittedQty]) VALUES (-1, @Tube, 3, 100, 20, 40)", New Hashtable From {{"@Tube", lTube}}))
+        Dim dtCommitments As New DataTable
+        dtCommitments.Columns.Add("ProductID", GetType(Long))
+        dtCommitments.Columns.Add("SOHQuantity", GetType(Decimal))
+        dtCommitments.Rows.Add(lTube, 40D)
+
+        Dim dtsLines As DataSet = clsPickJobLine.GetMFG_PickJobLines(typPick.ID, dtCommitments.DefaultView, typConnection)
+
+        ' In boxes: 25 on hand, 5 committed elsewhere, 20 available.
+        Dim rowLine As DataRow = Assert.Single(dtsLines.Tables(0).Rows.Cast(Of DataRow))
+        Assert.Equal({25D, 5D, 20D}, {CDec(rowLine("StockSOHQty")), CDec(rowLine("StockCommittedQty")), CDec(rowLine("AvailQty"))})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
