@@ -236,7 +236,7 @@ Public Class clsMFGJobCompleteLine
         Dim typMFG_JobCompleteLine As New cls_MFG_JobCompleteLine
 
         Try
-            typMFG_JobCompleteLine = GetMFG_JobCompleteLine(" WHERE [ID] = " & lMFG_JobCompleteLineID)
+            typMFG_JobCompleteLine = GetMFG_JobCompleteLine(" WHERE [MFG_JobCompleteLine].[ID] = " & lMFG_JobCompleteLineID)
 
         Catch ex As Exception
             _chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)

@@ -382,4 +382,17 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub JobCompletionLineIsFoundByItsID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [MFG_JobCompleteLine] ([JobID], [CompleteDate], [WarehouseID], [Quantity], [SerialBatch]) VALUES (4, '2027-03-05T15:00:00', 3, 10, 'F1')"))
+
+        Dim typLine As cls_MFG_JobCompleteLine = New clsMFGJobCompleteLine(typConnection).GetMFG_JobCompleteLine(dbc.Identity)
+
+        Assert.Equal("F1", typLine.SerialBatch)
+        Assert.Equal(10.0, typLine.Quantity)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
