@@ -212,7 +212,7 @@ Public Class clsMasterBatch
             Dim clsDefaults As New clsDefaultValueVar(typConnection, "BATCH_CARD")
             ' With same-sized batches only BatchLines(0) is checked, so at least one line must
             ' exist.
-            If Val(clsDefaults.GetValue("SAME_SIZED_BATCHES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.Code) Then
+            If Val(clsDefaults.GetValue("SAME_SIZED_BATCHES", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID) Then
                 'If they are all the same just use the first batchcard object as a base to check capacity
                 clsBatchCard.CheckCapacityAllBatchCards(typFML_MasterBatch.BatchLines(0), lstCapBreaches, lstMBFormWorkCentres, typConnection)
             Else

@@ -395,4 +395,25 @@ Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub NewMasterBatchWithACardBelowItsWorkCentresMinimumIsOfferedTheMinimum()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
+        ' MIX1 makes at least 150 a batch: the card of 100 is too small.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FML_FMWorkCentre] SET [MinQuantity] = 150"))
+        Dim lstCentres As New List(Of cls_FML_FMWorkCentre) From {clsFMWorkCentre.GetFML_FMWorkCentre(CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_FMWorkCentre]").Tables(0).Rows(0)(0)), typConnection, True)}
+        For Each typCard As cls_FML_BatchCard In typMaster.BatchLines
+            typCard.FormulaQty = typCard.Quantity
+        Next
+        Dim decNewQuantity As Decimal
+
+        Assert.False(clsMasterBatch.CapacityCheckForNewMaster(typMaster, lstCentres, typConnection, decNewQuantity))
+
+        ' The user is told and agrees to a master batch of 150.
+        Assert.Equal(150D, decNewQuantity)
+        Assert.Contains("clsBatchCard_13: MIX1, 150", typConnection.chlHandler.GetMessageHistory())
+        Assert.DoesNotContain("CapacityCheckForNewMaster:", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
