@@ -675,6 +675,9 @@ Public Class clsEmailLog
                     Case EnumEmailLogDetailRunType.CreditorInvoice
                         attachments = clsEmail_CreditorInvoice.GetMailAttachment(sOutputFolder, typEmailLogLines, _typConnection)
 
+                    Case EnumEmailLogDetailRunType.SubcontractorPayment
+                        attachments = clsEmail_SubcontractorPayment.GetMailAttachment(sOutputFolder, typEmailLogLines, _typConnection)
+
                     Case EnumEmailLogDetailRunType.DataWizardReport, EnumEmailLogDetailRunType.DataWizardForm
                         ' These handlers are created per call and disposed straight away;
                         ' sOutputFolder is not passed to them.

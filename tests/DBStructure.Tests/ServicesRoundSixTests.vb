@@ -1,0 +1,55 @@
+''' <summary>
+''' Round 6 of the services: the queued mails' attachments built as the mail is sent (clsEmailLog.GetEmailAttachment),
+''' on the stand-in database.
+''' </summary>
+Public Class ServicesRoundSixTests
+
+    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
+        Dim colParameters As New Hashtable
+        For i As Integer = 0 To oValues.Length - 1
+            colParameters.Add("@p" & i, oValues(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>Runs the queue, then builds the attachments of its one line as the sender does; returns the attachments' names, each file checked to be a PDF.</summary>
+    Private Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
+        Dim objLog As New clsEmailLog(typConnection)
+        Assert.True(objLog.CreateOutstandingEmail())
+        Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)
+        Dim sOutput As String = Path.Combine(sFolder, "out") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sOutput)
+        Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
+        Dim sNames() As String = lstAttachments.Select(Function(a) a.Name).ToArray
+        lstAttachments.ForEach(Sub(a) a.Dispose())
+        For Each sName In sNames
+            Assert.StartsWith("%PDF", File.ReadAllText(sOutput & sName))
+        Next
+        Return sNames
+    End Function
+
+    ''' <summary>A stored print layout of one line, its data read by the statement given.</summary>
+    Private Shared Sub AddLayout(typConnection As clsConnectionVars, sName As String, sStatement As String, sField As String)
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = sName, .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">" & sName & "</LABEL></HEADER>" &
+                      "<BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">" & sField & "</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>" & sStatement & "<|END|>"}, typConnection))
+    End Sub
+
+    <Fact>
+    Public Sub ASubcontractorsPaymentMailIsSentWithItsRecipientCreatedInvoicePrintedToPdf()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.SubcontractorPayment, EnumEmailLogDetailRunType.SubcontractorPayment)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SubcontractorPayment, "MAILMERGE_SUBCONTRACTOR_PAYMENT", "Payment <<PAYMENTNO>>", "<<CREDITORCODE>>_<<PAYMENTNO>>")
+        Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "driver@supplies.test")
+        Dim lPaymentID As Long = Add(typConnection, "INSERT INTO [SubcontractorPaymentHeader] ([PaymentNo], [SubcontractorID]) VALUES ('SP-5', @p0)", Add(typConnection, "INSERT INTO [TMS_Subcontractor] ([CreditorID]) VALUES (@p0)", lCreditorID))
+        AddLayout(typConnection, "FMS_RecipientCreatedInvoice", "SELECT [PaymentNo] FROM [SubcontractorPaymentHeader] WHERE [ID] = %SubcontractorPaymentID%", "PaymentNo")
+        Assert.True(New clsEmailLog.SubcontractorPayments(typConnection).EmailSubcontractorPayment(lPaymentID, "SP-5"))
+
+        Assert.Equal({"SUPP_SP-5.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+End Class
