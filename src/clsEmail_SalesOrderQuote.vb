@@ -225,7 +225,7 @@ Public Class clsEmail_SalesOrderQuote
             clsForms.SetLegacyArguments(lID,
                                 sOutputFolder,
                                 sFileName)
-            clsForms.Print()
+            bSuccessful = clsForms.Print()
             clsForms.Dispose()
 
             If bSuccessful Then

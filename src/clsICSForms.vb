@@ -1035,12 +1035,16 @@ Public Class clsICSForms
                         Case 3 : clsDebtorInvoicePrinting.SalesOrderInvoice.PrintInvoice(CLng(anyArgs(0)), _typConnection, CType(anyArgs(1), cls_FMS_InvoiceHeader), CType(anyArgs(2), PrinterSettings))
                     End Select
                 Case enumICSFormsReportItem.SalesOrderQuote
-                    Select Case anyArgs.Length
-                        Case 1 : clsSalesQuotePrint.PrintQuote(CLng(anyArgs(0)), _typConnection, Nothing, Nothing, "", "")
-                        Case 2 : clsSalesQuotePrint.PrintQuote(CLng(anyArgs(0)), _typConnection, CType(anyArgs(1), cls_SalesOrder), Nothing, "", "")
-                        Case 3 : clsSalesQuotePrint.PrintQuote(CLng(anyArgs(0)), _typConnection, CType(anyArgs(1), cls_SalesOrder), CType(anyArgs(2), PrinterSettings), "", "")
-                            ReportFilename = CStr(anyArgs(2))
-                    End Select
+                    If ReportDestination = enumICSFormsOutputDestination.SaveToPDF Then
+                        bRetVal = clsSalesQuotePrint.PrintQuoteToPDF(CLng(anyArgs(0)), CStr(anyArgs(1)), CStr(anyArgs(2)), _typConnection)
+                    Else
+                        Select Case anyArgs.Length
+                            Case 1 : clsSalesQuotePrint.PrintQuote(CLng(anyArgs(0)), _typConnection, Nothing, Nothing, "", "")
+                            Case 2 : clsSalesQuotePrint.PrintQuote(CLng(anyArgs(0)), _typConnection, CType(anyArgs(1), cls_SalesOrder), Nothing, "", "")
+                            Case 3 : clsSalesQuotePrint.PrintQuote(CLng(anyArgs(0)), _typConnection, CType(anyArgs(1), cls_SalesOrder), CType(anyArgs(2), PrinterSettings), "", "")
+                                ReportFilename = CStr(anyArgs(2))
+                        End Select
+                    End If
                 Case enumICSFormsReportItem.WMS_Invoice
                     If anyArgs(0).GetType Is GetType(Long) Then
                         Select Case ReportDestination

@@ -37,6 +37,17 @@ Public Class ServicesRoundSixTests
             .SQL_Statement = "<|START|=Table>" & sStatement & "<|END|>"}, typConnection))
     End Sub
 
+    ''' <summary>The company whose details head the printouts, its signed-in user, and one section of a print format parameter a (Code, layout) pair.</summary>
+    Private Shared Sub AddPrintFormat(typConnection As clsConnectionVars, sFormat As String, ParamArray sSections() As String)
+        typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
+        ' The user who prints is signed in, as in the suite's programs.
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        For i As Integer = 0 To sSections.Length - 1 Step 2
+            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@p0, @p1, @p1, @p2, 20, 100, GETDATE())", sFormat, sSections(i), sSections(i + 1))
+        Next
+    End Sub
+
     <Fact>
     Public Sub ASubcontractorsPaymentMailIsSentWithItsRecipientCreatedInvoicePrintedToPdf()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -48,6 +59,24 @@ Public Class ServicesRoundSixTests
         Assert.True(New clsEmailLog.SubcontractorPayments(typConnection).EmailSubcontractorPayment(lPaymentID, "SP-5"))
 
         Assert.Equal({"SUPP_SP-5.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ASalesQuotesMailIsSentWithTheQuotePrintedToPdf()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.SalesOrder_Quote, EnumEmailLogDetailRunType.SalesOrder_Quote)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SalesOrderQuote, "MAILMERGE_SALES_QUOTE", "Quote <<QUOTENO>>", "Quote_<<QUOTENO>>")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "buyer@acme.test")
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
+        AddPrintFormat(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %OrderNo% %CustomerName%</LABEL>", "DocumentFooter", "</REPORT>")
+        Dim typQuote As New cls_SalesOrder With {.OrderDate = #7/1/2026#, .CustomerID = lDebtorID, .CustomerReference = "RFQ-12", .WarehouseID = 4, .SalesOrderLines = {}, .SalesOrderExtraCharges = {},
+                                                 .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
+        Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
+        Assert.True(New clsEmailLog.SalesOrder_Quote(typConnection).EmailSalesOrder_Quote(typQuote.ID, "SQ0001"))
+
+        Assert.Equal({"Quote_SQ0001.pdf"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
