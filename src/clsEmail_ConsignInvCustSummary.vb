@@ -20,9 +20,9 @@ Public Class clsEmail_ConsignInvCustSummary
             typEmailDocTemplate = clsEmailTemplate.GetEmailTemplate(EnumEmailAndExportType.ConsignInvoiceCustSummary, typEmailLogLine.RefID, typConnection)
 
             oInvoiceHeader = clsInvoiceHeader.GetFMS_InvoiceHeader(typEmailLogLine.RefID, typConnection)
-            ' The header's NumField10 holds the INVOICE_RUN_TYPE parameter value. It is carried
-            ' onto the log line as NumField1.
-            eInvoiceRunType = clsParamVar.GetEnum(typConnection, "INVOICE_RUN_TYPE", CInt(oInvoiceHeader.NumField10))
+            ' The header's NumField10 holds the INVOICE_RUN_TYPE parameter's ID. Its run type
+            ' (NumField1) is carried onto the log line as NumField1.
+            eInvoiceRunType = clsParamVar.GetEnum(typConnection, "INVOICE_RUN_TYPE", CInt(oInvoiceHeader.NumField10), ManageParameters.ReturnTypes.NumField1)
 
             EmailList = clsEmail_Common.GetDebtor_ReceiverEmail(oInvoiceHeader.CustID, typEmailDocTemplate.TemplateForID, typEmailDocTemplate.ReceiverEmailTypeID, typConnection)
 

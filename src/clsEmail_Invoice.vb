@@ -31,7 +31,7 @@ Public Class clsEmail_Invoice
         Try
             If typEmailReceivers.Count > 0 Then
                 Dim sFileName As String = ""
-                Dim eType As eInvoiceRunType = clsParamVar.GetEnum(typConnection, "INVOICE_RUN_TYPE", typInvoice.NumField10)
+                Dim eType As eInvoiceRunType = clsParamVar.GetEnum(typConnection, "INVOICE_RUN_TYPE", typInvoice.NumField10, ManageParameters.ReturnTypes.NumField1)
 
                 sFileName = GetFilename(typInvoice, typEmailTemplate, typConnection)
 
@@ -112,7 +112,7 @@ Public Class clsEmail_Invoice
             ' Manual invoices with a sender/receiver reference in NumField6 also mail that
             ' party. Its default address is used only when no address of the template's
             ' receiver type exists.
-            If (clsParamVar.GetEnum(typConnection, "INVOICE_RUN_TYPE", typInvoice.NumField10) = eInvoiceRunType.Manual_Invoice AndAlso typInvoice.NumField6 > 0) Then
+            If (clsParamVar.GetEnum(typConnection, "INVOICE_RUN_TYPE", typInvoice.NumField10, ManageParameters.ReturnTypes.NumField1) = eInvoiceRunType.Manual_Invoice AndAlso typInvoice.NumField6 > 0) Then
                 Dim typEmails As List(Of cls_Email)
 
                 typEmails = clsEmail.GetEmails(ReferenceType.SENDERRECEIVER, typInvoice.NumField6, typConnection, typEmailTemplate.ReceiverEmailTypeID)

@@ -22,6 +22,7 @@ Public Class ServicesRoundSixTests
         Directory.CreateDirectory(sOutput)
         Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
         Dim sNames() As String = lstAttachments.Select(Function(a) a.Name).ToArray
+        Console.WriteLine("DBG " & typConnection.chlHandler.GetMessageHistory())
         lstAttachments.ForEach(Sub(a) a.Dispose())
         For Each sName In sNames
             Assert.StartsWith("%PDF", File.ReadAllText(sOutput & sName))
@@ -37,12 +38,16 @@ Public Class ServicesRoundSixTests
             .SQL_Statement = "<|START|=Table>" & sStatement & "<|END|>"}, typConnection))
     End Sub
 
-    ''' <summary>The company whose details head the printouts, its signed-in user, and one section of a print format parameter a (Code, layout) pair.</summary>
-    Private Shared Sub AddPrintFormat(typConnection As clsConnectionVars, sFormat As String, ParamArray sSections() As String)
+    ''' <summary>The company whose details head the printouts, and its user signed in, as in the suite's programs.</summary>
+    Private Shared Sub SignInUnderCompany(typConnection As clsConnectionVars)
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
-        ' The user who prints is signed in, as in the suite's programs.
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+    End Sub
+
+    ''' <summary>Signs in under the company, and adds a print format parameter, a section a (Code, layout) pair.</summary>
+    Private Shared Sub AddPrintFormat(typConnection As clsConnectionVars, sFormat As String, ParamArray sSections() As String)
+        SignInUnderCompany(typConnection)
         For i As Integer = 0 To sSections.Length - 1 Step 2
             Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@p0, @p1, @p1, @p2, 20, 100, GETDATE())", sFormat, sSections(i), sSections(i + 1))
         Next
@@ -77,6 +82,39 @@ Public Class ServicesRoundSixTests
         Assert.True(New clsEmailLog.SalesOrder_Quote(typConnection).EmailSalesOrder_Quote(typQuote.ID, "SQ0001"))
 
         Assert.Equal({"Quote_SQ0001.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AManualInvoicesMailIsSentWithTheInvoicePrintedToPdfFromItsRunType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Invoice, EnumEmailLogDetailRunType.Invoice)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE", "Invoice <<INVOICENO>>", "INV_<<INVOICENO>>")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        ' The invoice names its run (NumField10), whose type says which printout the mail carries.
+        Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
+        Dim lInvoiceTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "INVOICE_RECORD_TYPE", "INVOICE", eInvoiceRecordType.Invoice)
+        Dim lInvoiceID As Long = Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [Type_InvCred], [NumField10], [TotalAmount]) VALUES ('INV-9', @p0, @p1, @p2, 110)", lDebtorID, lInvoiceTypeID, lRunTypeID)
+        AddLayout(typConnection, "TMS_ManualInvoice", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %InvoiceID%", "InvoiceNo")
+        Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoice(lInvoiceID, "INV-9"))
+
+        Assert.Equal({"INV_INV-9.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ADebtorsStatementMailIsSentWithTheStatementOfItsPeriodPrintedToPdf()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Statement, EnumEmailLogDetailRunType.Statement)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT", "Statement <<STATEMENTMONTH>>", "<<CUSTOMERNO>>_<<STATEMENTMONTH>>")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        SignInUnderCompany(typConnection)
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Assert.True(New clsEmailLog.DebtorStatement(typConnection).EmailDebtorStatement(lDebtorID, lPeriodID, "202603"))
+
+        Assert.Equal({"ACME_202603.pdf"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
