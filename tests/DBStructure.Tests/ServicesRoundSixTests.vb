@@ -119,4 +119,36 @@ Public Class ServicesRoundSixTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub AManifestPickupInTransitAlertsEachOfItsPickupConsignmentsSenderOnce()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_Pickup_InTransit_Alert, EnumEmailLogDetailRunType.Consignment_Pickup_InTransit_Alert)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_Pickup_InTransit_Alert, "MAILMERGE_CONSIGNMENT_ALERT", "<<CONSIGNMENTNO>> is picked up", "CN_<<CONSIGNMENTNO>>")
+        Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'CONSIGNMENT_PICKUP_IN_TRANSIT_ALERT', @p1)",
+            EmailJobsTests.AddEnumParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "TRANSPORT", 0), clsYesNoVar.Yes(typConnection))
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test")
+        TransportTests.SeedConsignmentNumbering(typConnection)
+        Dim lstConsignmentIDs As New List(Of Long)
+        For Each sSender In {"dock@sender.test", "yard@other.test"}
+            Dim lSenderID As Long = Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES (@p0, @p0)", sSender)
+            Assert.True(typConnection.dbcConnector.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lSenderID, .ReferenceType = ReferenceType.SENDERRECEIVER, .EmailAddress = sSender, .IsDefault = 1}, typConnection)))
+            Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .SenderID = lSenderID, .SenderName = sSender, .ReceiverName = "Bolt Traders",
+                .SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}, .ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"},
+                .ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}}
+            Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
+            lstConsignmentIDs.Add(typConsignment.ID)
+        Next
+        ' The first consignment is picked up by the manifest in two lines; the second is only delivered by it.
+        Dim sAddLine As String = "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [ManifestType]) VALUES (7, @p0, @p1)"
+        Add(typConnection, sAddLine, lstConsignmentIDs(0), CInt(e_ManifestType.Pickup))
+        Add(typConnection, sAddLine, lstConsignmentIDs(0), CInt(e_ManifestType.Pickup))
+        Add(typConnection, sAddLine, lstConsignmentIDs(1), CInt(e_ManifestType.Delivery))
+
+        Using objAlert As New clsEmailLog.ConsignmentPickupInTransitAlert(typConnection)
+            objAlert.EmailManifestConsignmentPickupsInTransitAlert(7)
+        End Using
+
+        EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 is picked up", "CN_CN000001", "dock@sender.test")
+    End Sub
+
 End Class
