@@ -53,6 +53,16 @@ Public Class ServicesRoundSixTests
         Next
     End Sub
 
+    ''' <summary>A consignment for the debtor from the sender, saved and numbered through the class's own call; returns it.</summary>
+    Private Shared Function AddConsignment(typConnection As clsConnectionVars, lDebtorID As Long, lSenderID As Long) As cls_TMS_Consignment
+        TransportTests.SeedConsignmentNumbering(typConnection)
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .SenderID = lSenderID, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders",
+            .SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}, .ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"},
+            .ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}}
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
+        Return typConsignment
+    End Function
+
     <Fact>
     Public Sub ASubcontractorsPaymentMailIsSentWithItsRecipientCreatedInvoicePrintedToPdf()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -127,16 +137,11 @@ Public Class ServicesRoundSixTests
         Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'CONSIGNMENT_PICKUP_IN_TRANSIT_ALERT', @p1)",
             EmailJobsTests.AddEnumParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "TRANSPORT", 0), clsYesNoVar.Yes(typConnection))
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test")
-        TransportTests.SeedConsignmentNumbering(typConnection)
         Dim lstConsignmentIDs As New List(Of Long)
         For Each sSender In {"dock@sender.test", "yard@other.test"}
             Dim lSenderID As Long = Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES (@p0, @p0)", sSender)
             Assert.True(typConnection.dbcConnector.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lSenderID, .ReferenceType = ReferenceType.SENDERRECEIVER, .EmailAddress = sSender, .IsDefault = 1}, typConnection)))
-            Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .SenderID = lSenderID, .SenderName = sSender, .ReceiverName = "Bolt Traders",
-                .SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}, .ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"},
-                .ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}}
-            Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
-            lstConsignmentIDs.Add(typConsignment.ID)
+            lstConsignmentIDs.Add(AddConsignment(typConnection, lDebtorID, lSenderID).ID)
         Next
         ' The first consignment is picked up by the manifest in two lines; the second is only delivered by it.
         Dim sAddLine As String = "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [ManifestType]) VALUES (7, @p0, @p1)"
@@ -149,6 +154,21 @@ Public Class ServicesRoundSixTests
         End Using
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 is picked up", "CN_CN000001", "dock@sender.test")
+    End Sub
+
+    <Fact>
+    Public Sub AConsignmentNotesMailIsSentWithTheConsignmentPrintedToPdf()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment, EnumEmailLogDetailRunType.ConsignmentNote)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_ForDebtor, "MAILMERGE_CONSIGNMENT", "Consignment <<CONSIGNMENTNO>>", "CN_<<CONSIGNMENTNO>>")
+        Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0)
+        SignInUnderCompany(typConnection)
+        AddLayout(typConnection, "TMS_Consignment", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %ConsignmentID%", "Consignment_Number")
+        Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForDebtor, typConsignment.Consignment_Number))
+
+        Assert.Equal({"CN_CN000001.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
     End Sub
 
 End Class
