@@ -171,4 +171,22 @@ Public Class ServicesRoundSixTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub AProofOfDeliveryMailIsSentWithTheSignedPodFetchedFromTheServer()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_POD, EnumEmailLogDetailRunType.Consignment_POD)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_POD, "MAILMERGE_CONSIGNMENT_POD", "Delivered: <<CONSIGNMENTNO>>", "POD_<<CONSIGNMENTNO>>")
+        Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0)
+        ' The signed POD was filed on the application server under the POD image location.
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
+        Add(typConnection, "UPDATE [TMS_Consignment] SET [PODImageFilename] = 'signed_CN000001.pdf'")
+        typConnection.chlHandler.ServerInterface = New FileServerStandIn
+        typConnection.chlHandler.ServerInterface.SaveFile(New SystemPublicInterface.cls_FileStructure With {.Filename = "pods\signed_CN000001.pdf", .FileContent = System.Text.Encoding.ASCII.GetBytes("%PDF-1.4 signed")})
+        Assert.True(New clsEmailLog.ConsignmentPOD(typConnection).EmailConsignmentPOD(typConsignment.ID, typConsignment.Consignment_Number))
+
+        Assert.Equal({"POD_CN000001.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
