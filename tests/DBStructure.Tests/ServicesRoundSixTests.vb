@@ -189,4 +189,19 @@ Public Class ServicesRoundSixTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub APalletLoadsMailIsSentWithTheLoadPrintedToPdf()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PalletLoad, EnumEmailLogDetailRunType.PalletLoad)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.PalletLoad, "MAILMERGE_PALLET_LOAD", "Pallet load <<LOADNO>>", "Load_<<LOADNO>>")
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active]) VALUES ('PALLET_LOAD_EMAIL', 'DESPATCH', 'despatch@example.test', 1)")
+        AddPrintFormat(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Load %LoadNo%</LABEL>", "DocumentFooter", "</REPORT>")
+        Dim lLoadID As Long = Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate]) VALUES ('PL-3', '2026-03-12')")
+        Assert.True(New clsEmailLog.PalletLoad(typConnection).EmailPalletLoad(New List(Of Long) From {lLoadID}))
+
+        Assert.Equal({"Load_PL-3.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
