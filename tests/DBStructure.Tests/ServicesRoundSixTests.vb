@@ -13,7 +13,7 @@ Public Class ServicesRoundSixTests
         Return typConnection.dbcConnector.Identity()
     End Function
 
-    ''' <summary>Runs the queue, then builds the attachments of its one line as the sender does; returns the attachments' names, each file checked to be a PDF.</summary>
+    ''' <summary>Runs the queue, then builds the attachments of its one line as the sender does; returns each attachment's name and its content's first characters.</summary>
     Private Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
         Dim objLog As New clsEmailLog(typConnection)
         Assert.True(objLog.CreateOutstandingEmail())
@@ -21,13 +21,9 @@ Public Class ServicesRoundSixTests
         Dim sOutput As String = Path.Combine(sFolder, "out") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(sOutput)
         Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
-        Dim sNames() As String = lstAttachments.Select(Function(a) a.Name).ToArray
-        Console.WriteLine("DBG " & typConnection.chlHandler.GetMessageHistory())
+        Dim sAttached() As String = lstAttachments.Select(Function(a) a.Name & " " & New StreamReader(a.ContentStream).ReadToEnd().TrimStart(ChrW(&HFEFF)).Substring(0, 4)).ToArray
         lstAttachments.ForEach(Sub(a) a.Dispose())
-        For Each sName In sNames
-            Assert.StartsWith("%PDF", File.ReadAllText(sOutput & sName))
-        Next
-        Return sNames
+        Return sAttached
     End Function
 
     ''' <summary>A stored print layout of one line, its data read by the statement given.</summary>
@@ -73,7 +69,7 @@ Public Class ServicesRoundSixTests
         AddLayout(typConnection, "FMS_RecipientCreatedInvoice", "SELECT [PaymentNo] FROM [SubcontractorPaymentHeader] WHERE [ID] = %SubcontractorPaymentID%", "PaymentNo")
         Assert.True(New clsEmailLog.SubcontractorPayments(typConnection).EmailSubcontractorPayment(lPaymentID, "SP-5"))
 
-        Assert.Equal({"SUPP_SP-5.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal({"SUPP_SP-5.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -91,7 +87,7 @@ Public Class ServicesRoundSixTests
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
         Assert.True(New clsEmailLog.SalesOrder_Quote(typConnection).EmailSalesOrder_Quote(typQuote.ID, "SQ0001"))
 
-        Assert.Equal({"Quote_SQ0001.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal({"Quote_SQ0001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -109,7 +105,7 @@ Public Class ServicesRoundSixTests
         AddLayout(typConnection, "TMS_ManualInvoice", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %InvoiceID%", "InvoiceNo")
         Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoice(lInvoiceID, "INV-9"))
 
-        Assert.Equal({"INV_INV-9.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal({"INV_INV-9.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -124,7 +120,7 @@ Public Class ServicesRoundSixTests
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Assert.True(New clsEmailLog.DebtorStatement(typConnection).EmailDebtorStatement(lDebtorID, lPeriodID, "202603"))
 
-        Assert.Equal({"ACME_202603.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal({"ACME_202603.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -166,7 +162,7 @@ Public Class ServicesRoundSixTests
         AddLayout(typConnection, "TMS_Consignment", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %ConsignmentID%", "Consignment_Number")
         Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForDebtor, typConsignment.Consignment_Number))
 
-        Assert.Equal({"CN_CN000001.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal({"CN_CN000001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -184,7 +180,7 @@ Public Class ServicesRoundSixTests
         typConnection.chlHandler.ServerInterface.SaveFile(New SystemPublicInterface.cls_FileStructure With {.Filename = "pods\signed_CN000001.pdf", .FileContent = System.Text.Encoding.ASCII.GetBytes("%PDF-1.4 signed")})
         Assert.True(New clsEmailLog.ConsignmentPOD(typConnection).EmailConsignmentPOD(typConsignment.ID, typConsignment.Consignment_Number))
 
-        Assert.Equal({"POD_CN000001.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal({"POD_CN000001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -199,7 +195,38 @@ Public Class ServicesRoundSixTests
         Dim lLoadID As Long = Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate]) VALUES ('PL-3', '2026-03-12')")
         Assert.True(New clsEmailLog.PalletLoad(typConnection).EmailPalletLoad(New List(Of Long) From {lLoadID}))
 
-        Assert.Equal({"Load_PL-3.pdf"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal({"Load_PL-3.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ADataWizardReportsMailIsSentWithTheReportExportedInItsSchedulesOutputType()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.DataWizard_Report, EnumEmailLogDetailRunType.DataWizardReport)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.DataWizardReport, "MAILMERGE_DATAWIZARD_REPORT", "<<DWZ_NAME>>", "<<DWZ_NAME>>")
+        EmailJobsTests.AddEnumParam(typConnection, "EMAIL_ATTACH_FILE_TYPE", "CSV", eEmailAttachFileType.CSV)
+        Dim lRecipientsID As Long = EmailJobsTests.AddEnumParam(typConnection, "TASKSCHEDULECONFIG", "DATAWIZARDREPORT_EMAIL_RECIPIENTS", 0)
+        Dim lOutputID As Long = EmailJobsTests.AddEnumParam(typConnection, "TASKSCHEDULECONFIG", "DATAWIZARDREPORT_OUTPUT_TYPE", 0)
+        Add(typConnection, "INSERT INTO [SalesOrder] ([OrderNo]) VALUES ('SO0001')")
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Sales", .Description = "Sales orders"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "_ivSales", .ViewAlias = "S", .ViewOrder = 1, .JoinType = cls_DWZ_Builder_View.eJoinType.None})
+        typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "OrderNo", .FieldAlias = "Order", .FieldOrder = 1})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Assert.True(clsDWZ_Report.InsertDWZReport(New cls_DWZ_Report(typConnection) With {.Name = "Open orders", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}, typConnection))
+        Dim typReport As cls_DWZ_Report = clsDWZ_Report.GetDWZReport("WHERE [Name] = 'Open orders'", typConnection)
+        With typReport._TaskSchedule
+            .TaskType = eTaskType.DataWizardReport
+            .ScheduleName = "Open orders"
+            .Enabled = DBConnector.YesNoType.Yes
+            .TaskFrequency.ScheduleType = eTaskScheduleType.RunManuallyOnRequest
+            .TaskScheduleConfig.Add(New cls_TaskScheduleConfig With {.TaskConfigID = lRecipientsID, .ConfigValue = "sales@example.test"})
+            .TaskScheduleConfig.Add(New cls_TaskScheduleConfig With {.TaskConfigID = lOutputID, .ConfigValue = "CSV"})
+        End With
+        Assert.True(clsDWZ_Report.UpdateDWZReport(typReport, typConnection))
+        Assert.True(New clsEmailLog.DataWizard(typConnection).EmailDataWizardDocument(clsDWZ_Report.GetDWZReport(typReport.ID, typConnection), EnumEmailLogRunType.DataWizard_Report))
+
+        Assert.Equal({"Open orders.csv Orde"}, SendAndAttach(typConnection, sFolder))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
