@@ -14673,6 +14673,19 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('MAILMER
     'SELECT * FROM (SELECT PC.[ID], PC.[CreditNo], PC.[CreditDate], PC.[Reference], PC.[TotalAmount], ISNULL(C.[Code], '''') AS [SupplierCode], ISNULL(C.[Name], '''') AS [SupplierName] FROM [PurchaseCredit] PC LEFT JOIN [Creditor] C ON C.[ID] = PC.[SupplierID]) AS [PurchaseCredit]',
     'Purchase credit mail merge')
 GO
+-- Stored statement OutstandingCustomerOrderImportExceptions (clsEmail_CustomerOrderImportExceptions.GetMailAttachment): the
+-- customer order import exceptions not yet cleared, exported as the scheduled mail's attachment, with their order and type.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('OutstandingCustomerOrderImportExceptions',
+    'SELECT ISNULL(CO.[OrderNo], '''') AS [OrderNo], ISNULL(CO.[CustomerReference], '''') AS [CustomerReference], ISNULL(T.[Description], '''') AS [ExceptionType],
+        E.[ErrorMessage], E.[FileName], E.[LogWhen]
+    FROM [CustomerOrderImportExceptions] E
+    LEFT JOIN [CustomerOrder] CO ON CO.[ID] = E.[CustomerOrderID]
+    LEFT JOIN [Param] T ON T.[ID] = E.[CustomerOrderImportExceptionTypeID]
+    WHERE E.[IsExceptionCleared] = 0
+    ORDER BY E.[LogWhen], E.[ID]',
+    'E.[ID]', 0, 0, 0, 0, 0, 'Customer order import exceptions not yet cleared', 'Outstanding order import exceptions')
+GO
 -- ==== Transport's fleet, diaries, report designer, registers and tyres: tables, functions and stored statements ====
 -- A debtor's or sender/receiver's delivery charge accounts (ReferenceTypeEnum 1 debtor, 2 sender/receiver)
 CREATE TABLE [DeliveryChargeAccount] (

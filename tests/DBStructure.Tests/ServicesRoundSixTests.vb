@@ -231,4 +231,30 @@ Public Class ServicesRoundSixTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub TheCustomerOrderImportExceptionsMailIsSentWithTheOutstandingExceptionsExported()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrderImportExceptions, EnumEmailLogDetailRunType.CustomerOrderImportExceptions)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.CustomerOrderImportExceptions, "MAILMERGE_CO_IMPORT_EXCEPTIONS", "Order import exceptions", "Exceptions")
+        Dim typSchedule As New cls_TaskSchedule(typConnection) With {.ScheduleName = "Import exceptions", .Description = "Nightly import exceptions"}
+        typSchedule.TaskFrequency.ScheduleType = eTaskScheduleType.RunManuallyOnRequest
+        typSchedule.TaskScheduleConfig.Add(New cls_TaskScheduleConfig With {.TaskConfigID = EmailJobsTests.AddEnumParam(typConnection, "TASKSCHEDULECONFIG", "CO_IMPEXCEP_RECIPIENTS", 0), .ConfigValue = "orders@example.test"})
+        Assert.True(clsTaskSchedule.SaveTaskSchedule(typSchedule, typConnection, False))
+        Dim lOrderID As Long = Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [CustomerReference]) VALUES ('CO-7', 'PO 55')")
+        Add(typConnection, "INSERT INTO [CustomerOrderImportExceptions] ([CustomerOrderID], [ErrorMessage], [FileName], [IsExceptionCleared], [LogWhen]) VALUES (@p0, 'Unknown product X1', 'orders.csv', 0, '2026-03-02'), (@p0, 'Cleared earlier', 'orders.csv', 1, '2026-03-01')", lOrderID)
+        Assert.True(New clsEmailLog.SendCOImportExceptions(typConnection).EmailCOImportExceptions(typSchedule.ID, "Nightly import exceptions"))
+
+        Dim objLog As New clsEmailLog(typConnection)
+        Assert.True(objLog.CreateOutstandingEmail())
+        Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)
+        Dim objAttachment As System.Net.Mail.Attachment = objLog.GetEmailAttachment(sFolder, typLine).Single
+        Assert.Equal("Exceptions.csv", objAttachment.Name)
+        Dim sRows() As String = New StreamReader(objAttachment.ContentStream).ReadToEnd().TrimStart(ChrW(&HFEFF)).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        objAttachment.Dispose()
+        Assert.Equal(2, sRows.Length)
+        Assert.StartsWith("CO-7,PO 55,,Unknown product X1,orders.csv,", sRows(1))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
