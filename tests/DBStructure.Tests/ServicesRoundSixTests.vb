@@ -257,4 +257,22 @@ Public Class ServicesRoundSixTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub ASalesQuotesProFormaInvoiceMailIsSentWithTheProFormaPrintedToPdf()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesQuote, EnumEmailLogDetailRunType.ProFormaInvoice_SalesQuote)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesQuote, "MAILMERGE_SALES_QUOTE", "Pro forma invoice <<ORDERNO>>", "PF_<<DOCUMENTNO>>")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
+        AddPrintFormat(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL>", "DocumentFooter", "</REPORT>")
+        Dim typQuote As New cls_SalesOrder With {.OrderDate = #7/1/2026#, .CustomerID = lDebtorID, .WarehouseID = 4, .SalesOrderLines = {}, .SalesOrderExtraCharges = {},
+                                                 .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
+        Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
+        Assert.True(New clsEmailLog.ProFormaInvoice_SalesQuote(typConnection).EmailProFormaInvoice_SalesQuote(typQuote.ID, "SQ0001"))
+
+        Assert.Equal({"PF_SQ0001-00.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
