@@ -275,4 +275,22 @@ Public Class ServicesRoundSixTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub AWebUsersConsignmentMailIsSentWithTheWebConsignmentPrintedToPdf()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment, EnumEmailLogDetailRunType.ConsignmentNote)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_ForWebUser, "MAILMERGE_CONSIGNMENT", "Consignment <<CONSIGNMENTNO>>", "CN_<<CONSIGNMENTNO>>")
+        Dim lWebUserID As Long = Add(typConnection, "INSERT INTO [WebUser] ([UserName], [DisplayName], [Active]) VALUES ('Jo', 'Jo', 1)")
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lWebUserID, .ReferenceType = ReferenceType.WEBUSER, .EmailAddress = "jo@example.test", .IsDefault = 1}, typConnection)))
+        Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0)
+        Add(typConnection, "UPDATE [TMS_Consignment] SET [WebUserID] = @p0", lWebUserID)
+        SignInUnderCompany(typConnection)
+        AddLayout(typConnection, "WebConsignment", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %ConsignmentID%", "Consignment_Number")
+        Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForWebUser, typConsignment.Consignment_Number))
+
+        Assert.Equal({"CN_CN000001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
