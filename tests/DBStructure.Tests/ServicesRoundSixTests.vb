@@ -293,4 +293,22 @@ Public Class ServicesRoundSixTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub ASupportNotesStatusAndFollowUpHistoriesAreReplacedByItsLists()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [SupportStatusHistory] ([SupportNoteID], [StatusID]) VALUES (5, 1), (6, 1)")
+        Add(typConnection, "INSERT INTO [SupportFollowUpHistory] ([SupportNoteID], [FollowUpDescription]) VALUES (5, 'Old call')")
+        Dim typNote As New cls_Support_Notes With {.ID = 5,
+            .SupportStatusHistory = {New cls_SupportStatusHistory With {.StatusID = 2, .StatusChangedDate = #3/2/2026 9:00#}, New cls_SupportStatusHistory With {.StatusID = 3, .StatusChangedDate = #3/3/2026 9:00#}},
+            .SupportFollowUpHistory = {New cls_SupportFollowUpHistory With {.FollowUpDate = #3/4/2026#, .FollowUpDescription = "Call back"}}}
+
+        Assert.True(clsSupportStatusHistory.SaveSupportStatusHistorys(typNote, typConnection))
+        Assert.True(clsSupportFollowUpHistory.SaveSupportFollowUpHistorys(typNote, typConnection))
+
+        Assert.Equal({2L, 3L}, clsSupportStatusHistory.GetSupportStatusHistory(5, typConnection).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r("StatusID"))).OrderBy(Function(l) l).ToArray)
+        Assert.Equal("Call back", clsSupportFollowUpHistory.GetSupportFollowUpHistory(5, typConnection).Tables(0).Rows.Cast(Of DataRow).Single()("FollowUpDescription").ToString)
+        Assert.Equal(1, clsSupportStatusHistory.GetSupportStatusHistory(6, typConnection).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
