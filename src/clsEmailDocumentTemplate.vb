@@ -1847,7 +1847,7 @@ Public Class clsEmailDocumentTemplate
 
         Try
 
-            Dim sTemp As String = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.Code, enumExportMailTypeNumField1, ReturnTypes.Value, False, False)
+            Dim sTemp As String = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.NumField1, enumExportMailTypeNumField1, ReturnTypes.Value, False, False)
             Dim sSQL As String = ""
 
             If sTemp = "" Then

@@ -311,4 +311,19 @@ Public Class ServicesRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AGenericMailingTypesTemplateOffersTheColumnsOfItsStoredStatement()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_FIELDS', 'SELECT [OrderNo], [CustomerReference] FROM [CustomerOrder]', 'Customer order fields')")
+        Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo]) VALUES ('CO-7')")
+        ' The mailing type is found by its enum (NumField1); its Value names the statement.
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', 'CUSTOMER_ORDER_FIELDS', @p0)", CInt(EnumEmailAndExportType.CustomerOrder))
+
+        Dim dvwFields As DataView = clsEmailDocumentTemplate.GetFields_Generic(EnumEmailAndExportType.CustomerOrder, typConnection)
+
+        Assert.Equal({"OrderNo", "CustomerReference"}, dvwFields.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray)
+        Assert.Equal(0, dvwFields.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
