@@ -181,6 +181,8 @@ Public Class ServicesRoundSixTests
         Assert.True(New clsEmailLog.ConsignmentPOD(typConnection).EmailConsignmentPOD(typConsignment.ID, typConsignment.Consignment_Number))
 
         Assert.Equal({"POD_CN000001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        ' The POD detail loaded the PDF icon (none here) into clsPOD's shared field: cleared for later tests.
+        GetType(clsPOD).GetField("_imgPDFIcon", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
