@@ -1675,7 +1675,7 @@ Public Class clsSyncConfig
                 stbSQL.AppendLine("(FMS_DebtorJournal.InvoiceID > 0 AND DebtorTrans.DocumentReferenceID = FMS_DebtorJournal.InvoiceID AND DebtorTrans.PaymentReferenceID = FMS_DebtorJournal.ID")
                 stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Debtor_Invoice), ReturnTypes.NumField1, False) & ")")
                 stbSQL.AppendLine(" OR (FMS_DebtorJournal.InvoiceID = 0 AND DebtorTrans.DocumentReferenceID = FMS_DebtorJournal.ID ")
-                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Journal), ReturnTypes.NumField1, False) & ")")
+                stbSQL.AppendLine(" AND DebtorTrans.DocumentTypeID = " & clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", CLng(eDocumentReferenceType.Debtor_Journal), ReturnTypes.NumField1, False) & ")")
                 stbSQL.AppendLine(") AS FirstTransID ")
                 stbSQL.AppendLine("FROM FMS_DebtorJournal ")
                 stbSQL.AppendLine(" WHERE FMS_DebtorJournal.JournalUpdated = " & DBConnector.YesNoType.Yes)

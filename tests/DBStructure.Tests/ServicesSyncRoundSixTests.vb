@@ -1,0 +1,91 @@
+''' <summary>
+''' Services, round 6: what the server does with synced debtor invoices, cash receipts and debtor journals
+''' (clsSyncConfig.PostProcess*), and the sync and data-map jobs left from the last rounds.
+''' </summary>
+Public Class ServicesSyncRoundSixTests
+
+    Private Shared Function GuidOf(typConnection As clsConnectionVars, sTable As String, lID As Long) As Guid
+        Return New Guid(typConnection.dbcConnector.GetDataTable("SELECT [GUID] FROM [" & sTable & "] WHERE [ID] = @ID", New Hashtable From {{"@ID", lID}}).Rows(0)(0).ToString)
+    End Function
+
+    Private Shared Function Results(gRow As Guid) As List(Of icsSync.cls_Sync.SyncResult)
+        Return New List(Of icsSync.cls_Sync.SyncResult) From {New icsSync.cls_Sync.SyncResult With {.GUID = gRow}}
+    End Function
+
+    <Fact>
+    Public Sub ASyncedInvoiceUpdatedAtItsSiteEntersTheServersDebtorsLedgerOnce()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBASYear As cls_FMS_BAS_Year = Nothing
+        Dim lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.InvoiceToUpdate(typConnection, typBASYear, lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID)
+        ' The site updated the invoice; its ledger rows are not synced.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_InvoiceHeader] SET [InvoiceUpdated] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", typInvoice.ID}}))
+        Dim gInvoice As Guid = GuidOf(typConnection, "FMS_InvoiceHeader", typInvoice.ID)
+
+        Assert.True(clsSyncConfig.PostProcessDebtorInvoice(typConnection, Nothing, Results(gInvoice)))
+        Assert.True(clsSyncConfig.PostProcessDebtorInvoice(typConnection, Nothing, Results(gInvoice)))
+
+        Assert.Equal(DBConnector.YesNoType.Yes, clsInvoiceHeader.GetFMS_InvoiceHeader(typInvoice.ID, typConnection).InvoiceUpdated)
+        Dim rowLedger As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID], [TransactionTypeID], [ClosingBalanceAmount] FROM [FMS_DebtorTransaction] WHERE [DebtorID] = " & lDebtorID).Rows)
+        Assert.Equal({lInvoiceDocTypeID, lInvoiceTxnTypeID}, {CLng(rowLedger(0)), CLng(rowLedger(1))})
+        Assert.Equal(110D, CDec(rowLedger(2)))
+        Assert.Equal(110.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASyncedCashReceiptIsPostedToTheServersLedgerOnceByItsHeaderOrItsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order the receivables tests add them: clsCashReceipt keeps their IDs for the process.
+        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
+        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim lDebtorID As Long
+        Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
+        ' The receipt as the sync writes it: header and line, no ledger rows.
+        Dim colParameters As New Hashtable From {{"@DebtorID", lDebtorID}, {"@PeriodID", lPeriodID}, {"@DocType", lInvoiceDocTypeID}, {"@InvoiceID", typInvoice.ID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [TotalAmount], [ExchangeRate], [GLPeriodID]) VALUES ('R0001', '', '', '2026-03-20', @DebtorID, 110, 1, @PeriodID)", colParameters))
+        colParameters.Add("@ReceiptID", typConnection.dbcConnector.Identity())
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocType, @InvoiceID, 110)", colParameters))
+        Dim lLineID As Long = typConnection.dbcConnector.Identity()
+
+        Assert.True(clsSyncConfig.PostProcessCashReceiptHeader(typConnection, Nothing, Results(GuidOf(typConnection, "FMS_CashReceiptsHeader", CLng(colParameters("@ReceiptID"))))), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsSyncConfig.PostProcessCashReceiptLines(typConnection, Nothing, Results(GuidOf(typConnection, "FMS_CashReceiptsLines", lLineID))), typConnection.chlHandler.GetMessageHistory())
+
+        Dim rowReceipt As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [TransactionAmount], [ClosingBalanceAmount] FROM [FMS_DebtorTransaction] WHERE [TransactionTypeID] = " & lReceiptTxnTypeID).Rows)
+        Assert.Equal(-110D, CDec(rowReceipt(0)))
+        Assert.Equal(0.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASyncedDebtorJournalPostedAtItsSiteEntersTheServersDebtorsLedgerOnce()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The parameters in the order PayablesTests adds them: clsDebtorJournalUpdate keeps their IDs for the process.
+        Dim lYearID As Long
+        Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
+        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
+        Dim lJournalDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 0)"))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
+        ' The site's journal arrives updated, in the site's Updated status.
+        Dim colParameters As New Hashtable From {{"@DebtorID", lDebtorID}, {"@StatusID", clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_DebtorJournal] ([JournalNo], [DebtorID], [Amount], [JournalDate], [DueDate], [StatusID], [ExchangeRate], [JournalUpdated]) VALUES ('DJ0001', @DebtorID, 25, '2026-03-12', '2026-04-11', @StatusID, 1, 1)", colParameters))
+        Dim lJournalID As Long = typConnection.dbcConnector.Identity()
+        Dim gJournal As Guid = GuidOf(typConnection, "FMS_DebtorJournal", lJournalID)
+
+        Assert.True(clsSyncConfig.PostProcessDebtorJournal(typConnection, Nothing, Results(gJournal)))
+        Assert.True(clsSyncConfig.PostProcessDebtorJournal(typConnection, Nothing, Results(gJournal)))
+
+        Dim rowLedger As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID], [ClosingBalanceAmount], [GLPeriodID] FROM [FMS_DebtorTransaction] WHERE [DocumentReferenceID] = " & lJournalID).Rows)
+        Assert.Equal({lJournalDocTypeID, lPeriodID}, {CLng(rowLedger(0)), CLng(rowLedger(2))})
+        Assert.Equal(25D, CDec(rowLedger(1)))
+        Assert.Equal(25.0, clsDebtor.GetDebtor(lDebtorID, typConnection, True).CurrentBalance)
+        Assert.Equal(clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection), clsDebtorJournal.GetFMS_DebtorJournal(lJournalID, typConnection).StatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
