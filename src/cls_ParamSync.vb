@@ -249,6 +249,12 @@ Public Class cls_ParamSync
                 End If
             Next
 
+            ' The referenced row's GUID beside each reference NumField, which GetInsertSQL and GetUpdateSQL read
+            ' as NumFieldNGUID: from PARAM when the field names a group, otherwise from its table.
+            For Each drwReference As DataRow In sync.GetReferenceParams(typConnection, syncConfig.ClassName).Rows
+                sqlStatement.AppendLine("NumField" & drwReference("FieldCounter").ToString & "GUID = ( SELECT CAST(r.GUID AS VARCHAR(100)) FROM [" & If(CLng(drwReference("RefParamID")) > 0, "PARAM", drwReference("TableName").ToString) & "] AS r WHERE r.ID = Param.NumField" & drwReference("FieldCounter").ToString & " ),")
+            Next
+
             ' An omitted dteProcessStartTime is DateTimeOffset.MinValue, year 1, so only a real
             ' time adds the constant ProcessStartTime column.
             If dteProcessStartTime.Year > 1 Then

@@ -88,4 +88,55 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray values As Object()) As Long
+        Dim hshParameters As New Hashtable
+        For i As Integer = 0 To values.Length - 1
+            hshParameters.Add("@p" & i, values(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, hshParameters), sSQL)
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>Adds a SyncConfig row under the given GUID and reads it as clsSyncConfig's callers do.</summary>
+    Private Shared Function LoadSyncConfig(typConnection As clsConnectionVars, sClassName As String, gConfig As Guid) As cls_SyncConfig
+        Add(typConnection, "INSERT INTO [SyncConfig] ([ClassName], [GUID], [SyncInterval], [ChunkSizeGET]) VALUES (@p0, @p1, 5, 10)", sClassName, gConfig.ToString)
+        Dim dtConfig As DataTable = typConnection.dbcConnector.GetDataTable(clsSyncConfig.GetSQL_SyncConfigExtra(typConnection, gConfig.ToString))
+        Return clsSyncConfig.GetSyncConfigSingle(typConnection, dtConfig.Rows(0))
+    End Function
+
+    ''' <summary>Adds the Param groups SYNC_TEST_KINDS and SYNC_TEST_MODES, whose NumField1 names a kind, and the kind BULK under gKind.</summary>
+    Private Shared Function AddReferencingGroups(typConnection As clsConnectionVars, gKind As Guid) As Long
+        Dim lKindsID As Long = Add(typConnection, "INSERT INTO [ParamDescHeader] ([ParamName], [Description]) VALUES ('SYNC_TEST_KINDS', 'Kinds')")
+        Dim lModesID As Long = Add(typConnection, "INSERT INTO [ParamDescHeader] ([ParamName], [Description]) VALUES ('SYNC_TEST_MODES', 'Modes')")
+        Add(typConnection, "INSERT INTO [ParamDescField] ([ParamDescHeaderID], [FieldType], [FieldCounter], [Description], [RefParamID], [RefNonParamID]) VALUES (@p0, 'NumField', 1, 'Kind', @p1, 0)", lModesID, lKindsID)
+        Return Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [GUID]) VALUES ('SYNC_TEST_KINDS', 'BULK', 'Bulk', @p0)", gKind.ToString)
+    End Function
+
+    <Fact>
+    Public Sub AParamGroupRowChangedSinceTheLastSyncReachesTheSiteNamingTheSitesRowOfTheGroupItRefersTo()
+        Dim gKind As Guid = Guid.NewGuid
+        Dim typServer = TestDatabase.Connect()
+        Dim lServerKindID As Long = AddReferencingGroups(typServer, gKind)
+        Dim gMode As Guid = Guid.NewGuid
+        ' Changed since the last sync at 09:00, and a row not changed since.
+        Add(typServer, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [GUID], [UpdateDateTimeOffset]) VALUES ('SYNC_TEST_MODES', 'POST', 'After', @p0, @p1, '2026-03-04 10:00:00 +10:00')", lServerKindID, gMode.ToString)
+        Add(typServer, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [UpdateDateTimeOffset]) VALUES ('SYNC_TEST_MODES', 'PRE', 'Before', @p0, '2026-03-04 08:00:00 +10:00')", lServerKindID)
+        Dim typSite = TestDatabase.Connect()
+        Add(typSite, "INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('SYNC_OTHER', 'X', 'Shifts the IDs')")
+        Dim lSiteKindID As Long = AddReferencingGroups(typSite, gKind)
+        Dim gConfig As Guid = Guid.NewGuid
+        Dim clsParamSync As New cls_ParamSync
+
+        Dim typRead As icsSync.cls_Sync.SyncResult = clsParamSync.GetDataToSync(typServer, LoadSyncConfig(typServer, "Param.SYNC_TEST_MODES", gConfig), 10, Guid.Empty, New List(Of icsSync.cls_Sync.SyncFilter), New DateTimeOffset(2026, 3, 4, 9, 0, 0, TimeSpan.FromHours(10)))
+        Assert.True(typRead.IsSuccessful, typRead.Message)
+        Dim lstResults = clsParamSync.SyncUpdate(typSite, typRead.Data, LoadSyncConfig(typSite, "Param.SYNC_TEST_MODES", gConfig))
+
+        Assert.True(lstResults.Single.IsSuccessful, lstResults.Single.Message)
+        Dim drwSite As DataRow = typSite.dbcConnector.GetDataTable("SELECT [Code], [NumField1] FROM [Param] WHERE [GUID] = @p0", New Hashtable From {{"@p0", gMode.ToString}}).Rows(0)
+        Assert.NotEqual(lServerKindID, lSiteKindID)
+        Assert.Equal({"POST", lSiteKindID.ToString}, {drwSite(0).ToString, CLng(drwSite(1)).ToString})
+        Assert.Equal("", typServer.chlHandler.GetMessageHistory())
+        Assert.Equal("", typSite.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
