@@ -976,7 +976,8 @@ CREATE TABLE [Debtor] (
     [AttachInvoiceSummary] INT NOT NULL DEFAULT 0,
     [StatementOutstandingInvOnly] INT NOT NULL DEFAULT 0,
     [InvoiceParent] INT NOT NULL DEFAULT 0,
-    [FreeStorageDays] INT NOT NULL DEFAULT 0
+    [FreeStorageDays] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [Debtor_ML] (

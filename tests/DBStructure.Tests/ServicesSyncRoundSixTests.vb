@@ -139,4 +139,21 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typSite.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SyncConfigsReadForTheSyncScreenEachCarryTheirOwnFaults()
+        Dim typConnection = TestDatabase.Connect()
+        ' The same Param group twice for warehouse 2, with no interval; and a sound config.
+        For Each iInterval In {0, 0}
+            Add(typConnection, "INSERT INTO [SyncConfig] ([ClassName], [GUID], [SyncInterval], [SyncDirectionParamID], [WarehouseId], [Active]) VALUES ('Param.SYNC_TEST_MODES', @p0, @p1, 1, 2, 1)", Guid.NewGuid.ToString, iInterval)
+        Next
+        Add(typConnection, "INSERT INTO [SyncConfig] ([ClassName], [GUID], [SyncInterval], [SyncDirectionParamID], [WarehouseId], [Active]) VALUES ('Param.SYNC_TEST_MODES', @p0, 5, 1, 3, 1)", Guid.NewGuid.ToString)
+
+        Dim lstConfigs As List(Of cls_SyncConfig) = clsSyncConfig.GetSyncConfigs(typConnection)
+
+        Dim lstFaults = lstConfigs.Select(Function(c) c.WarehouseId & ": " & String.Join(" | ", c.SyncConfigErrors.Select(Function(e) e.Message))).ToArray
+        Assert.Equal({"2: SyncConfig : SYNC_TEST_MODES and WarehouseId : 2 is duplicated | Sync Interval cannot be zero",
+                      "2: SyncConfig : SYNC_TEST_MODES and WarehouseId : 2 is duplicated | Sync Interval cannot be zero", "3: "}, lstFaults.OrderBy(Function(s) s).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
