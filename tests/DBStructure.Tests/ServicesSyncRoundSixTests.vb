@@ -156,4 +156,71 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>Writes the lines to a new file in a new folder of the temp path and returns the file's path.</summary>
+    Private Shared Function SourceFile(sName As String, sText As String) As String
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DataMapIn-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sFolder)
+        File.WriteAllText(Path.Combine(sFolder, sName), sText)
+        Return Path.Combine(sFolder, sName)
+    End Function
+
+    <Fact>
+    Public Sub AnEdifactMessageBecomesAMessageRowWithItsLines()
+        Dim typConnection = TestDatabase.Connect()
+        Dim sFile As String = SourceFile("order.edi", "UNH+M17'" & vbCrLf & "LIN+1+ABC'" & vbCrLf & "LIN+2+DEF'" & vbCrLf & "UNT+3'")
+        Dim typDefinition As New clsDataMapDefinition With {.SourceFileType = "EDIFACT", .SourceFileFieldSeparator = "'", .SourceFileSchemaKeyFieldNames = "Msg.Ref,Line.No",
+                                                           .SourceFileSchema = "UNH+[Msg.Ref]" & vbCrLf & "LIN+[Line.No]+[Line.Sku]", .DataMapInstructionText = ""}
+
+        Dim dsSource As DataSet = New cls_DataMap().EDIFACTtoDataset(sFile, typDefinition, typConnection)
+
+        Directory.Delete(Path.GetDirectoryName(sFile), True)
+        Dim drwMessage As DataRow = Assert.Single(dsSource.Tables("Msg").Rows.Cast(Of DataRow))
+        Assert.Equal("M17", drwMessage("Ref"))
+        Assert.Equal({"1 ABC", "2 DEF"}, drwMessage.GetChildRows(dsSource.Relations(0)).Select(Function(r) r("No") & " " & r("Sku")).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnHdsFileGivesATableForEachRecordTypeWithItsValuesByPosition()
+        Dim typConnection = TestDatabase.Connect()
+        Dim sFile As String = SourceFile("orders.hds", String.Join(vbCrLf, {"H;SO1;ACME", "D;ABC;2", "D;DEF;3.5"}))
+        Dim typDefinition As New clsDataMapDefinition With {.SourceFileType = "HDS", .SourceFileSchema = "<root />", .SourceFileFieldSeparator = ";"}
+
+        Dim dsSource As DataSet = New cls_DataMap().HDStoDataset(sFile, typDefinition, typConnection, ",")
+
+        Directory.Delete(Path.GetDirectoryName(sFile), True)
+        Assert.Equal({"H SO1 ACME"}, dsSource.Tables("H").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray)
+        Assert.Equal({"D ABC 2", "D DEF 3.5"}, dsSource.Tables("D").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnXmlFileIsReadWithItsElementsRenamedAsThePreProcessingSays()
+        Dim typConnection = TestDatabase.Connect()
+        Dim sFile As String = SourceFile("orders.xml", "<Orders><Ord><OrderNo>SO1</OrderNo></Ord><Ord><OrderNo>SO2</OrderNo></Ord></Orders>")
+        Dim typDefinition As New clsDataMapDefinition With {.SourceFileType = "XML", .SourceFilePreProcessing = "//Ord:Order", .SourceFileSchema = ""}
+
+        Dim dsSource As DataSet = New cls_DataMap().XMLtoDataset(sFile, typConnection, typDefinition, "")
+
+        Directory.Delete(Path.GetDirectoryName(sFile), True)
+        Assert.False(dsSource.Tables.Contains("Ord"))
+        Assert.Equal({"SO1", "SO2"}, dsSource.Tables("Order").Rows.Cast(Of DataRow).Select(Function(r) r("OrderNo").ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AMapsSourceStatementRunsWithItsWhereAndOrderLinesAndWithoutItsUpdate()
+        Dim typConnection = TestDatabase.Connect()
+        For Each sCode In {"A", "C", "B"}
+            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [NumField1]) VALUES ('DM_SOURCE', @p0, 0)", sCode)
+        Next
+        Dim sSQL As String = String.Join(vbCrLf, {"SELECT [Code] FROM [Param]", "-- the rows not yet sent", "WHERE [Param] = 'DM_SOURCE'", "ORDER BY [Code] DESC", "UPDATE [Param] SET [NumField1] = 1 WHERE [Param] = 'DM_SOURCE'"})
+
+        Dim dsSource As DataSet = New cls_DataMap().SQLToDataset(typConnection, sSQL)
+
+        Assert.Equal({"C", "B", "A"}, dsSource.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT SUM([NumField1]) FROM [Param] WHERE [Param] = 'DM_SOURCE'").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
