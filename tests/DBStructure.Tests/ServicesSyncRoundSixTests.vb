@@ -223,4 +223,40 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnInvoicedDistributionSavedAsDoneClearsTheStocktakeRowsOfItsDocument()
+        Dim typConnection = TestDatabase.Connect()
+        Const sColumns As String = "INSERT INTO [WMS_StockDistribution] ([ProductID], [DocumentType], [DocumentID], [DocumentDate], [DistributedAmount], [NeedsRedistributionFlag]) VALUES (@p0, @p1, @p2, '2026-03-04', 10, 1)"
+        Dim lInvoicedID As Long = Add(typConnection, sColumns, 5, CInt(eStockDistributionType.PurchaseOrderInvoiced), 42)
+        Add(typConnection, sColumns, 6, CInt(eStockDistributionType.StockTaking), 42)
+        Add(typConnection, sColumns, 6, CInt(eStockDistributionType.StockTaking), 43)
+        Dim typRow As cls_WMS_StockDistribution = clsStockDistribution.GetWMS_StockDistribution(lInvoicedID, typConnection)
+        typRow.DistributedAmount = 12.5
+        typRow.NeedsRedistributionFlag = ICS_Enums.cls_ICS_Enums.NO
+
+        Assert.True(clsStockDistribution.SaveWMS_StockDistribution(typRow, typConnection))
+
+        Dim dtRows As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocumentID], [DistributedAmount], [NeedsRedistributionFlag] FROM [WMS_StockDistribution] ORDER BY [ID]")
+        Assert.Equal({"42 12.5 0", "42 10 0", "43 10 1"}, dtRows.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0)) & " " & CDec(r(1)).ToString("0.##", Globalization.CultureInfo.InvariantCulture) & " " & CLng(r(2))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheServersParamSelectSendsEachReferenceWithTheGuidOfTheRowItNames()
+        Dim gKind As Guid = Guid.NewGuid
+        Dim typServer = TestDatabase.Connect()
+        Dim lKindID As Long = AddReferencingGroups(typServer, gKind)
+        Add(typServer, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [UpdateDateTimeOffset]) VALUES ('SYNC_TEST_MODES', 'POST', 'After', @p0, '2026-03-04 10:00:00 +10:00')", lKindID)
+        Add(typServer, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [UpdateDateTimeOffset]) VALUES ('SYNC_TEST_MODES', 'PRE', 'Before', 0, '2026-03-04 08:00:00 +10:00')")
+        Dim typConfig As cls_SyncConfig = LoadSyncConfig(typServer, "Param.SYNC_TEST_MODES", Guid.NewGuid)
+
+        Dim typRead As icsSync.cls_Sync.SyncResult = New clsSync().GetParamSyncSQL(typServer, typConfig, 10, Guid.Empty, New DateTimeOffset(2026, 3, 4, 9, 0, 0, TimeSpan.FromHours(10)))
+
+        Assert.True(typRead.IsSuccessful, typRead.Message)
+        Dim drwSent As DataRow = Assert.Single(typRead.Data.Tables(0).Rows.Cast(Of DataRow))
+        Assert.Equal({"POST", gKind.ToString}, {drwSent("Code").ToString, New Guid(drwSent("NumField1GUID").ToString).ToString})
+        Assert.Equal(New Guid(drwSent("GUID").ToString), Assert.Single(typRead.SyncResultGUIDs))
+        Assert.Equal("", typServer.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
