@@ -259,4 +259,32 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typServer.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ATextFileIsReadIntoTheTablesItsRecordTypesName()
+        Dim typConnection = TestDatabase.Connect()
+        Dim sFile As String = SourceFile("orders.txt", String.Join(vbCrLf, {"H|PO7", "D|S1|2", "D|S2|4", "H|PO8", "D|S3|1"}))
+        Dim sXsd As String = String.Join(vbCrLf, {"<?xml version=""1.0"" encoding=""utf-8""?>",
+            "<xs:schema id=""SourceDataSet"" xmlns="""" xmlns:xs=""http://www.w3.org/2001/XMLSchema"" xmlns:msdata=""urn:schemas-microsoft-com:xml-msdata"">",
+            "<xs:element name=""SourceDataSet"" msdata:IsDataSet=""true""><xs:complexType><xs:choice minOccurs=""0"" maxOccurs=""unbounded"">",
+            "<xs:element name=""Hdr"">", "<xs:complexType><xs:sequence>",
+            "<xs:element name=""Type"" type=""xs:string"" fixed=""H"" minOccurs=""0"" />",
+            "<xs:element name=""Ref"" type=""xs:string"" minOccurs=""0"" />",
+            "<xs:element name=""Det"" minOccurs=""0"" maxOccurs=""unbounded"">", "<xs:complexType><xs:sequence>",
+            "<xs:element name=""Type"" type=""xs:string"" fixed=""D"" minOccurs=""0"" />",
+            "<xs:element name=""Sku"" type=""xs:string"" minOccurs=""0"" />",
+            "<xs:element name=""Qty"" type=""xs:string"" minOccurs=""0"" />",
+            "</xs:sequence></xs:complexType></xs:element>",
+            "</xs:sequence></xs:complexType></xs:element>",
+            "</xs:choice></xs:complexType></xs:element></xs:schema>"})
+        Dim typDefinition As New clsDataMapDefinition With {.SourceFileType = "TXT", .SourceFileSchema = sXsd, .SourceFileSchemaKeyFieldNames = "Hdr.Type,Det.Type",
+                                                           .SourceFileSchemaCode = "", .DataMapCode = "", .DestFileSchemaCode = ""}
+
+        Dim dsSource As DataSet = New cls_DataMap().TXTtoDataset(sFile, typDefinition, typConnection)
+
+        Directory.Delete(Path.GetDirectoryName(sFile), True)
+        Dim sOrders = dsSource.Tables("Hdr").Rows.Cast(Of DataRow).Select(Function(h) h("Ref") & ": " & String.Join(" ", h.GetChildRows(dsSource.Relations(0)).Select(Function(d) d("Sku") & "x" & d("Qty")))).ToArray
+        Assert.Equal({"PO7: S1x2 S2x4", "PO8: S3x1"}, sOrders)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
