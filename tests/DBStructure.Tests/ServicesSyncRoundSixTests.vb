@@ -287,4 +287,33 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AGridListingIsLaidOutFromItsShownColumnsAndPrintsToPdf()
+        Dim typConnection = TestDatabase.Connect()
+        Dim grdList As New ICSGrid.XtraDBGrid
+        Dim gvwList = CType(grdList.MainView, ICSGrid.XtraDBGridView)
+        gvwList.Columns.AddVisible("Code").Width = 120
+        gvwList.Columns.AddVisible("Description").Width = 300
+        gvwList.Columns.AddVisible("Notes").Visible = False
+        Dim dtsList As New DataSet
+        Dim tblList = dtsList.Tables.Add("List")
+        For Each sColumn In {"Code", "Description", "Notes"}
+            tblList.Columns.Add(sColumn)
+        Next
+        tblList.Rows.Add("P7", "Pallet wrap", "hidden")
+
+        Dim sReportXML As String = New clsPrintObject().GetReportXML(Nothing, Nothing, grdList, ICS_Enums.enumPaperLayoutType.PL_Landscape, "Products", "Active only", typConnection)
+
+        Dim lstData = Text.RegularExpressions.Regex.Matches(sReportXML, "<DATA [^>]*>(\w+)</DATA>").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value).ToArray
+        Assert.Equal({"Code", "Description"}, lstData)
+        Assert.Contains(">Products</LABEL>", sReportXML)
+        Assert.Contains(">Active only</LABEL>", sReportXML)
+        Dim sFile As String = SourceFile("list.pdf", "")
+        Dim prvList As New Print_Preview.PrintPreview(False)
+        prvList.PrintToPDF(sReportXML, dtsList, Nothing, Nothing, sFile)
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFile), 0, 4))
+        Directory.Delete(Path.GetDirectoryName(sFile), True)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
