@@ -316,4 +316,37 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub MappedOrdersAreWrittenOutAsNumberedEdifactMessagesAFileEach()
+        Dim typConnection = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [NumField1]) VALUES ('SYSTEM_COUNTERS', 'EDI_MESSAGE_NUMBER', 41)")
+        Dim dsOrders As New DataSet("DestinationDataSet")
+        Dim tblMsg = dsOrders.Tables.Add("Msg")
+        tblMsg.Columns.Add("Msg_Id", GetType(Integer))
+        tblMsg.Columns.Add("Ref")
+        Dim tblLine = dsOrders.Tables.Add("Line")
+        tblLine.Columns.Add("Msg_Id", GetType(Integer))
+        tblLine.Columns.Add("No")
+        tblLine.Columns.Add("Sku")
+        dsOrders.Relations.Add("Msg_Line", tblMsg.Columns("Msg_Id"), tblLine.Columns("Msg_Id"))
+        tblMsg.Rows.Add(0, "PO7")
+        tblMsg.Rows.Add(1, "PO8")
+        tblLine.Rows.Add(0, "1", "ABC")
+        tblLine.Rows.Add(0, "2", "DEF")
+        tblLine.Rows.Add(1, "1", "XYZ")
+        Dim typDefinition As New clsDataMapDefinition With {.DestFileType = "EDIFACT", .DataMapInstructionText = "",
+            .DestFileSchema = String.Join(vbCrLf, {"-#Msg", "UNH+[@MessageNumber]+[Msg.Ref]'", "-#Line", "LIN+[Line.No]+[Line.Sku]'", "-#Msg.Summary", "UNT+[Msg.Ref]'"})}
+        Dim clsMap As New cls_DataMap
+
+        Dim dsText As DataSet = clsMap.GetEDIFactDataset(typConnection, typDefinition, dsOrders, Nothing)
+        Dim sFile As String = SourceFile("orders.edi", "")
+        Assert.True(clsMap.WriteDatasetAsEDIFACT(dsText, sFile))
+
+        Dim sFolder As String = Path.GetDirectoryName(sFile)
+        Dim lstFiles = Directory.GetFiles(sFolder).OrderBy(Function(f) f).Select(Function(f) Path.GetFileName(f) & ": " & String.Join(" ", File.ReadAllLines(f))).ToArray
+        Directory.Delete(sFolder, True)
+        Assert.Equal({"orders.edi: UNH+42+PO7' LIN+1+ABC' LIN+2+DEF' UNT+PO7'", "orders1.edi: UNH+43+PO8' LIN+1+XYZ' UNT+PO8'"}, lstFiles)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
