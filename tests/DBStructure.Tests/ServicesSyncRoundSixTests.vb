@@ -349,4 +349,17 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TheParamReferenceDataNamesEachGroupAndTheGroupsItsFieldsPointAt()
+        Dim typServer = TestDatabase.Connect()
+        AddReferencingGroups(typServer, Guid.NewGuid)
+
+        Dim dsReference As DataSet = New clsSync().GetParamReferenceData(typServer)
+
+        Assert.Equal({"SYNC_TEST_KINDS", "SYNC_TEST_MODES"}, dsReference.Tables("ParamDescHeader").Rows.Cast(Of DataRow).Select(Function(r) r("ParamName").ToString).Where(Function(s) s.StartsWith("SYNC_TEST")).ToArray)
+        Dim drwKey As DataRow = Assert.Single(dsReference.Tables("ParamForeignKeys").Rows.Cast(Of DataRow).Where(Function(r) r("ParamName").ToString = "SYNC_TEST_MODES"))
+        Assert.Equal({"1", "SYNC_TEST_KINDS"}, {drwKey("FieldCounter").ToString, drwKey("TableName").ToString})
+        Assert.Equal("", typServer.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
