@@ -1,0 +1,196 @@
+Imports DBConnector
+
+''' <summary>
+''' The services area's print jobs on their preview paths (lib/Print_Preview's modal preview, closed from Application.Idle,
+''' with the page markup read first where the job offers it to a super user), on the stand-in database.
+''' </summary>
+Partial Public Class ServicesPrintTests
+
+    ''' <summary>A connection with the company's details and a signed-in super user, who sees the page markup before the preview.</summary>
+    Private Shared Function ConnectAsSuperUser() As clsConnectionVars
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .ABN = "12 345 678 901",
+            .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"},
+            .OperationAddress = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}}, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.dbcConnector.Identity)
+        Return typConnection
+    End Function
+
+    ''' <summary>
+    ''' Runs actPrint, keeping the markup of each page shown before a preview and closing the previews; returns the markups
+    ''' (one entry a preview that offered it) and the number of previews shown.
+    ''' </summary>
+    Private Shared Function PreviewMarkups(actPrint As Action, ByRef iPreviews As Integer) As List(Of String)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Dim lstMarkup As New List(Of String)
+        Dim iShown As Integer
+        Dim hdlIdle As EventHandler = Sub()
+                                          For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog AndAlso frmOpen.Visible AndAlso frmOpen.Tag Is Nothing Then
+                                                  frmOpen.Tag = "closed"
+                                                  iShown += 1
+                                                  frmOpen.Close()
+                                              ElseIf frmOpen.Text = "Page markup" AndAlso frmOpen.Tag Is Nothing Then
+                                                  frmOpen.Tag = "read"
+                                                  lstMarkup.Add(frmOpen.Controls.OfType(Of Windows.Forms.TextBox).Single().Text)
+                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.Cancel
+                                              End If
+                                          Next
+                                      End Sub
+        AddHandler Windows.Forms.Application.Idle, hdlIdle
+        Try
+            actPrint()
+        Finally
+            RemoveHandler Windows.Forms.Application.Idle, hdlIdle
+        End Try
+        iPreviews = iShown
+        Return lstMarkup
+    End Function
+
+    ''' <summary>Adds one section of a print format parameter (layout in TextField4, height in NumField1, page height in NumField2).</summary>
+    Private Shared Sub AddSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@Format, @Section, @Section, @Layout, @Height, @PageHeight, @Now)",
+                                                       New Hashtable From {{"@Format", sFormat}, {"@Section", sSection}, {"@Layout", sLayout}, {"@Height", iHeight}, {"@PageHeight", iPageHeight}, {"@Now", Now}}))
+    End Sub
+
+    <Fact>
+    Public Sub ABankDepositSlipListsItsChequesAndTotalsAndTheDepositIsRecordedOnTheReceipts()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lCheque As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "CHQ", ePaymentType.Cheque_Manual)
+        Dim lCash As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "CASH", ePaymentType.Cash)
+        TestDatabase.AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_BankAccount] ([Code], [BSBNo], [AccountNo], [AccountName]) VALUES ('CBA', '062-000', '1234 5678', 'Acme Operating')"))
+        Dim lAccountID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Dim lReceipts As New List(Of Long)
+        For Each oReceipt In {New With {.No = "RC1", .Method = lCheque, .Amount = 120D, .Cheque = "000451"}, New With {.No = "RC2", .Method = lCash, .Amount = 30D, .Cheque = ""}}
+            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [CustomerID], [PaymentMethodID], [TotalAmount], [DDChequeReferenceNo], [DDPayeeName], [DDChequeBank]) VALUES (@No, @DebtorID, @Method, @Amount, @Cheque, 'J Smith', 'Westpac')",
+                                    New Hashtable From {{"@No", oReceipt.No}, {"@DebtorID", lDebtorID}, {"@Method", oReceipt.Method}, {"@Amount", oReceipt.Amount}, {"@Cheque", oReceipt.Cheque}}))
+            lReceipts.Add(dbc.Identity)
+        Next
+        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%CompanyName% %BSBNo% %AccountNo% %AccountName%</LABEL>", 40)
+        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "LINE_DETAIL", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ChequeNo% %Drawer% %Bank% %Amount%</LABEL>", 8)
+        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "LINES_FOOTER", "<LINE X1=""10"" Y1=""%LineY1%"" X2=""200"" Y2=""%LineY1%""/>", 2)
+        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "TOTALS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">Cheques %TotalCheques% Cash %TotalCash% All %TotalReceipts%</LABEL>", 25)
+        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsBankDepositPrint.PrintBankDeposit(lReceipts.ToArray(), lAccountID, True, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Acme Logistics Pty Ltd 062-000 1234 5678 Acme Operating<", sPage)
+        Assert.Contains(">000451 J Smith Westpac " & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & "<", sPage)
+        Assert.Contains(">Cheques " & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & " Cash " & typConnection.mlpProcessor.FormatNumber(30.0, "Currency") & " All " & typConnection.mlpProcessor.FormatNumber(150.0, "Currency") & "<", sPage)
+        Assert.Contains(">1/1<", sPage)
+        ' The user confirmed the deposit: it is numbered and both receipts point at it.
+        Dim dtbDeposit As DataTable = dbc.GetDataTable("SELECT [ID], [DepositNo], [BankAccountID] FROM [FMS_BankDeposit]")
+        Assert.Equal("DEP0001", CStr(Assert.Single(dtbDeposit.Rows)("DepositNo")))
+        Assert.Equal(2, CInt(dbc.GetDataTable("SELECT COUNT(*) FROM [FMS_CashReceiptsHeader] WHERE [BankDepositID] = " & CLng(dtbDeposit.Rows(0)("ID"))).Rows(0)(0)))
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("clsBankDepositPrint_1" & vbCrLf & "clsBankDepositPrint_2: DEP0001", typConnection.chlHandler.GetMessageHistory().Trim())
+    End Sub
+
+    ''' <summary>The manual invoice layout and one invoice of it; returns the invoice's ID.</summary>
+    Private Shared Function AddManualInvoice(typConnection As clsConnectionVars) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
+        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %InvoiceNo%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
+        Return lInvoiceID
+    End Function
+
+    <Fact>
+    Public Sub AManualInvoiceIsPreviewedAndMarkedPrinted()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lInvoiceID As Long = AddManualInvoice(typConnection)
+
+        Dim iPreviews As Integer
+        PreviewMarkups(Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Rows(0)(0)))
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>
+    ''' To the printer (clsPrinting.PrintToPrinter): this machine has none, so the device's refusal is kept in
+    ''' PrintPreview.ErrorException (errors suppressed) and the invoice is still marked printed, as the job does after sending.
+    ''' </summary>
+    <Fact>
+    Public Sub AManualInvoiceSentToAMissingPrinterKeepsTheDevicesFaultAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lInvoiceID As Long = AddManualInvoice(typConnection)
+        Dim bSuppress As Boolean = Print_Preview.PrintPreview.SuppressErrors
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Try
+            clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection, New Drawing.Printing.PrinterSettings)
+            Assert.NotNull(Print_Preview.PrintPreview.ErrorException)
+        Finally
+            Print_Preview.PrintPreview.SuppressErrors = bSuppress
+            Print_Preview.PrintPreview.ErrorException = Nothing
+        End Try
+
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PackageLabelsArePreviewedAPageAPackageAndMarkedPrinted()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lstIDs As New List(Of Long)
+        For Each sPallet As String In {"P-1", "P-2"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PackageNumber] ([PackageNumber]) VALUES (@Pallet)", New Hashtable From {{"@Pallet", sPallet}}))
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [Barcode], [PackageNumberID]) VALUES (@Pallet, @Pallet, @NumberID)", New Hashtable From {{"@Pallet", sPallet}, {"@NumberID", dbc.Identity}}))
+            lstIDs.Add(dbc.Identity)
+        Next
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo]) VALUES ('P-3')"))
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "PackageLabel", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">Pallet %PalletNo%</LABEL></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [PalletNo], [Barcode] AS [BarCode] FROM [WMS_Package] WHERE [ID] IN (%PackageIDs%) ORDER BY [ID]<|END|>"}, typConnection))
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPackagePrint.PrintPackages(lstIDs, False, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sPages.Length)
+        Assert.Contains(">Pallet P-1<", sPages(0))
+        Assert.Contains(">Pallet P-2<", sPages(1))
+        Assert.Equal({1L, 1L, 0L}, dbc.GetDataTable("SELECT [IsPrinted] FROM [WMS_Package] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APackageSheetListsThePackagesLinesUnderItsPalletNumber()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [LongDescription]) VALUES ('WIDGET', 'Widget', 'Widget')"))
+        Dim lProductID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [Barcode]) VALUES ('P-7', '0093000000000000071')"))
+        Dim lPackageID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PackageLine] ([PackageID], [ProductID], [SerialBatch], [Quantity]) VALUES (@PackageID, @ProductID, 'LOT9', 24)", New Hashtable From {{"@PackageID", lPackageID}, {"@ProductID", lProductID}}))
+        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Sheet %PalletNo%</LABEL>", 30)
+        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "PackageLine", "<LABEL X=""10"" Y=""%LineYStart2%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %SerialBatch% %Quantity%</LABEL>", 8)
+        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() Assert.True(clsPackageSheetPrint.PrintPackage(lPackageID, False, typConnection)), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Sheet P-7<", sPage)
+        Assert.Contains("Y=""32"" WIDTH=""150"" HEIGHT=""6"">WIDGET LOT9 " & typConnection.mlpProcessor.FormatNumber(24.0, "Decimal") & "<", sPage)
+        Assert.Contains(">1/1<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
