@@ -5174,6 +5174,12 @@ END
 GO
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
 -- (issue 13 writes here)
+-- The True/False list (Code and NumField1 0 or 1): a new consolidated parent picks up automatically
+-- when the AUTO_PICKUP consignment default holds the ID of code 1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRUEFALSE', '0', 'False', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRUEFALSE', '1', 'True', 1)
+GO
 -- dbo.ConvertFromUTCDate: a time kept in UTC as the local time of the time zone whose ID, Offset (hours)
 -- and DSTUsedFlag are given; with daylight saving used, an hour more inside one of the zone's
 -- TimeZoneDSTDate periods (ends included), as clsTimeZone.GetFromUTCDate does.
