@@ -83,4 +83,26 @@ Partial Class TransportRoundSixTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ManualQuerysFieldsTakenFromThePreviewGridKeepTheirSortAndTheQueryRunsSorted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each sDepot As String In {"BNE|Brisbane", "SYD|Sydney", "MEL|Melbourne"}
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES (@p0, @p1)", sDepot.Split("|"c)(0), sDepot.Split("|"c)(1))
+        Next
+        Dim typBuilder As New cls_DWZ_Builder(typConnection) With {.UseManualSQLString = DBConnector.YesNoType.Yes, .ManualSQLString = "SELECT [Code], [Name] FROM [TMS_Depot]", .sqlFilterString = "[Code] <> 'MEL'"}
+        ' The designer rebuilds the fields from the preview grid's columns, keeping the sort the fields had: names descending.
+        Dim lstSortFields As New List(Of cls_DWZ_Builder_Field) From {New cls_DWZ_Builder_Field With {.Name = "Name", .SortBy = DBConnector.YesNoType.Yes, .SortOrder = 1, .SortAscending = DBConnector.YesNoType.No}}
+        For Each sColumn As String In {"Code", "Name"}
+            Assert.True(typBuilder.AddField(New DevExpress.XtraGrid.Columns.GridColumn With {.FieldName = sColumn, .ColumnType = GetType(String)}, lstSortFields))
+        Next
+        Assert.False(typBuilder.AddField(New DevExpress.XtraGrid.Columns.GridColumn With {.FieldName = "name", .ColumnType = GetType(String)}, lstSortFields))
+
+        ' As the report asks for it (cls_DWZ_Report.GenerateSelect): with the filter, which brings in the sort.
+        Assert.Equal("SYD|Sydney;BNE|Brisbane", TransportLastJobsTests.Rows(typConnection, typBuilder.SQLString(True, False)))
+        ' Another view of the report starts unsorted.
+        typBuilder.ClearSorting()
+        Assert.DoesNotContain("ORDER BY", typBuilder.SQLString(True, False))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
