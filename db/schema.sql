@@ -52,7 +52,8 @@ CREATE TABLE [Param] (
     [IsModified] INT NULL,
     [LastUpdated] DATETIME NULL,
     [UserID] INT NULL,
-    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID(),
+    [UpdateDateTimeOffset] DATETIMEOFFSET NULL
 )
 GO
 CREATE TABLE [Param_ML] (
@@ -975,7 +976,8 @@ CREATE TABLE [Debtor] (
     [AttachInvoiceSummary] INT NOT NULL DEFAULT 0,
     [StatementOutstandingInvOnly] INT NOT NULL DEFAULT 0,
     [InvoiceParent] INT NOT NULL DEFAULT 0,
-    [FreeStorageDays] INT NOT NULL DEFAULT 0
+    [FreeStorageDays] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [Debtor_ML] (
@@ -3420,7 +3422,8 @@ CREATE TABLE [FMS_InvoiceHeader] (
     [FlagField1] INT NOT NULL DEFAULT 0,
     [FlagField2] INT NOT NULL DEFAULT 0,
     [FlagField3] INT NOT NULL DEFAULT 0,
-    [WasExported] INT NOT NULL DEFAULT 0
+    [WasExported] INT NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [FMS_InvoiceLines] (
@@ -3950,7 +3953,8 @@ CREATE TABLE [FMS_CashReceiptsLines] (
     [AmountPaid] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [DiscountAllowed] DECIMAL(18,4) NOT NULL DEFAULT 0,
     [WithholdingTaxAmount] DECIMAL(18,4) NOT NULL DEFAULT 0,
-    [Adjustments] DECIMAL(18,4) NOT NULL DEFAULT 0
+    [Adjustments] DECIMAL(18,4) NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [FMS_CashReceiptSubLine] (
@@ -4988,7 +4992,8 @@ CREATE TABLE [FMS_DebtorJournal] (
     [GLPeriodID] INT NOT NULL DEFAULT 0,
     [StatusID] INT NOT NULL DEFAULT 0,
     [CurrencyID] INT NOT NULL DEFAULT 0,
-    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0
+    [ExchangeRate] DECIMAL(18,6) NOT NULL DEFAULT 0,
+    [GUID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID()
 )
 GO
 CREATE TABLE [FMS_DebtorMonthlyMovement] (
@@ -5169,6 +5174,12 @@ END
 GO
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
 -- (issue 13 writes here)
+-- The True/False list (Code and NumField1 0 or 1): a new consolidated parent picks up automatically
+-- when the AUTO_PICKUP consignment default holds the ID of code 1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRUEFALSE', '0', 'False', 0)
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRUEFALSE', '1', 'True', 1)
+GO
 -- dbo.ConvertFromUTCDate: a time kept in UTC as the local time of the time zone whose ID, Offset (hours)
 -- and DSTUsedFlag are given; with daylight saving used, an hour more inside one of the zone's
 -- TimeZoneDSTDate periods (ends included), as clsTimeZone.GetFromUTCDate does.
