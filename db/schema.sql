@@ -8771,6 +8771,42 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
  GROUP BY [StockOrderBatchDetail].[StockOrderLineID], [StockOrderBatchDetail].[SerialBatch], [StockOrderBatchDetail].[UseByDate],
  [StockOrderBatchDetail].[MfgDate], [StockOrderBatchDetail].[GradeID], [StockOrderBatchDetail].[BinLocationID], [GradeParam].[Code], [WMS_BinLocation].[Code]', 'MIN([StockOrderBatchDetail].[ID])', 'Stock order batch details to print')
 GO
+-- A stocktake's lines for count entry (clsStocktakeLine.GetStocktakeLines): %StocktakeID% the stocktake, %LangID% the
+-- language of the codes. Precounted lines (their count is the system quantity) show only with %ShowPreCount% 1 or once
+-- the stocktake's status is %EntryCompletedStatusID% (entry completed). The statement ends inside its WHERE: the caller
+-- may append "AND StocktakeLine.PageNo = 999" (finished stock added later). ProcessPackagedStock folds a package's
+-- lines by PackageID, reading SOHQty, CountQty/OrigCountQty, LooseStockQty, WHBatchBinID and PalletNo, and clears
+-- ProdCode, ProdDesc, CustomerCode/CustomerDesc (the product's owner) and UOM on a package of several products.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('grdStocktakeLines',
+ 'SELECT [StocktakeLine].*, [StocktakeLine].[CountQty] AS [OrigCountQty],
+ ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProdCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProdDesc],
+ ISNULL([Customer_ML].[DebtorNo], ISNULL([Customer].[DebtorNo], '''')) AS [CustomerCode], ISNULL([Customer_ML].[DebtorName], ISNULL([Customer].[DebtorName], '''')) AS [CustomerDesc],
+ ISNULL([SOH_UOM_ML].[Code], ISNULL([SOH_UOM].[Code], '''')) AS [UOM], ISNULL([WMS_BinLocation_ML].[Code], [WMS_BinLocation].[Code]) AS [BinCode],
+ ISNULL([WMS_Package].[PalletNo], '''') AS [PalletNo]
+ FROM [StocktakeLine]
+ INNER JOIN [Stocktake] ON [Stocktake].[ID] = [StocktakeLine].[StocktakeID]
+ LEFT JOIN [Product] ON [Product].[ID] = [StocktakeLine].[ProductID]
+ LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Debtor] AS [Customer] ON [Customer].[ID] = [Product].[CustomerID]
+ LEFT JOIN [Debtor_ML] AS [Customer_ML] ON [Customer_ML].[DebtorID] = [Customer].[ID] AND [Customer_ML].[LanguageID] = %LangID%
+ LEFT JOIN [Param] AS [SOH_UOM] ON [SOH_UOM].[ID] = [Product].[SOH_UOMID]
+ LEFT JOIN [Param_ML] AS [SOH_UOM_ML] ON [SOH_UOM_ML].[ParamID] = [SOH_UOM].[ID] AND [SOH_UOM_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_BinLocation] ON [WMS_BinLocation].[ID] = [StocktakeLine].[BinLocationID]
+ LEFT JOIN [WMS_BinLocation_ML] ON [WMS_BinLocation_ML].[WMS_BinLocationID] = [WMS_BinLocation].[ID] AND [WMS_BinLocation_ML].[LanguageID] = %LangID%
+ LEFT JOIN [WMS_Package] ON [WMS_Package].[ID] = [StocktakeLine].[PackageID]
+ WHERE [StocktakeLine].[StocktakeID] = %StocktakeID%
+ AND ([StocktakeLine].[PreCounted] = 0 OR %ShowPreCount% = 1 OR [Stocktake].[StocktakeStatusID] = %EntryCompletedStatusID%)',
+ '[StocktakeLine].[PageNo], [StocktakeLine].[LineNo]', 0, GETDATE(), 0, 0, 0, 0,
+ 'A stocktake''s lines for count entry: %StocktakeID%, %ShowPreCount%, %EntryCompletedStatusID%, %LangID%; ends inside its WHERE.', 'Stocktake lines')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
+VALUES ('grdStocktakeLines', 'PageNo', 'Page', '', 1, 50), ('grdStocktakeLines', 'LineNo', 'Line', '', 2, 50),
+       ('grdStocktakeLines', 'BinCode', 'Bin', '', 3, 90), ('grdStocktakeLines', 'PalletNo', 'Pallet', '', 4, 100),
+       ('grdStocktakeLines', 'ProdCode', 'Product', '', 5, 100), ('grdStocktakeLines', 'ProdDesc', 'Description', '', 6, 200),
+       ('grdStocktakeLines', 'Serial_Batch', 'Batch', '', 7, 90), ('grdStocktakeLines', 'UOM', 'UOM', '', 8, 60),
+       ('grdStocktakeLines', 'SOHQty', 'System qty', 'N2', 9, 80), ('grdStocktakeLines', 'CountQty', 'Count', 'N2', 10, 80)
+GO
 -- Stock forecast: a product's stock in a warehouse as its open documents will move it, one row a document
 -- line in date order (LineType 1 the stock now, 2 the documents, 3 the closing stock at the horizon).
 -- DocumentType 7 is the stock now (stock on hand, less stock in the reporting grades when a list is given),
