@@ -2738,7 +2738,7 @@ Public Class clsProduct
                     lIncludedCount = dtsData.Tables(0).Rows.Count
                     For iCount As Integer = 0 To dtsData.Tables(0).Rows.Count - 1
                         ReDim Preserve alIncludedAffectedIDs(UBound(alIncludedAffectedIDs) + 1)
-                        alIncludedAffectedIDs(UBound(alIncludedAffectedIDs) - 1) = dtsData.Tables(0).Rows(iCount)("BatchCardLineID")
+                        alIncludedAffectedIDs(UBound(alIncludedAffectedIDs) - 1) = Val(dtsData.Tables(0).Rows(iCount)("BatchCardLineID").ToString)
                         If Not dicBatchNumbers.Keys.Contains(dtsData.Tables(0).Rows(iCount)("BatchNumber").ToString()) Then
                             dicBatchNumbers.Add(dtsData.Tables(0).Rows(iCount)("BatchNumber"), dtsData.Tables(0).Rows(iCount)("BatchCardID"))
                         End If

@@ -35,4 +35,56 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AWholeProductSaveRecountsItsFormulasProcedureHoursFromTheBatchSize()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCaseID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "CASE", 0)
+        Dim typProduct As New cls_Product With {.Code = "JAM", .LongDescription = "Jam"}
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+        Dim lLineID As Long
+        With typConnection.dbcConnector
+            Dim colIDs As New Hashtable From {{"@ProductID", typProduct.ID}, {"@UOMID", lCaseID}}
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 5)", colIDs))
+            Assert.True(.ExecSQL("INSERT INTO [FML_Formula] ([Code], [ProductID], [UOMID], [BaseQty]) VALUES ('JAM', @ProductID, @UOMID, 200)", colIDs))
+            typProduct.FormulaID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [FML_Procedure] ([FormulaID], [Active]) VALUES (@FormulaID, 1)", New Hashtable From {{"@FormulaID", typProduct.FormulaID}}))
+            Assert.True(.ExecSQL("INSERT INTO [FML_ProcedureFinProduct] ([ProcedureID], [ProductID], [UnitsPerHour], [NumberOfPersons]) VALUES (@ProcedureID, @ProductID, 400, 3)", New Hashtable From {{"@ProcedureID", .Identity}, {"@ProductID", typProduct.ID}}))
+            lLineID = .Identity
+        End With
+
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection))
+
+        ' 200 cases of 5 at 400 an hour take 2.5 hours, 7.5 for three people.
+        Dim drwLine As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [OverheadHours], [LabourHours] FROM [FML_ProcedureFinProduct] WHERE [ID] = " & lLineID).Tables(0).Rows(0)
+        Assert.Equal("2.5 7.5", CDec(drwLine("OverheadHours")) & " " & CDec(drwLine("LabourHours")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsUseInActiveFormulasAndOpenBatchCardsIsCountedBeforeItChanges()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", eBatchCardStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lClosedID As Long = clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", clsStandardVar.STATUS_CLOSED, ManageParameters.ReturnTypes.NumField1)
+        With typConnection.dbcConnector
+            ' Product 5 is made by formula F1 (and by F0, switched off) and used in two lines of formula F2.
+            Assert.True(.ExecSQL("INSERT INTO [FML_Formula] ([Code], [ProductID], [Active]) VALUES ('F1', 5, 1), ('F0', 5, 0), ('F2', 6, 1)"))
+            Dim lF2 As Long = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [FML_FormulaLine] ([FormulaID], [ProductID]) VALUES (@F2, 5), (@F2, 5), (@F2, 9)", New Hashtable From {{"@F2", lF2}}))
+            ' An open card of product 5 with two lines, one with none yet, and a closed one left out.
+            Assert.True(.ExecSQL("INSERT INTO [FML_BatchCard] ([BatchNumber], [ProductID], [StatusID]) VALUES ('B1', 5, @Open), ('B2', 5, @Closed), ('B3', 5, @Open)", New Hashtable From {{"@Open", lOpenID}, {"@Closed", lClosedID}}))
+            Assert.True(.ExecSQL("INSERT INTO [FML_BatchCardLine] ([BatchCardID], [ProductID]) SELECT [ID], 7 FROM [FML_BatchCard] WHERE [BatchNumber] = 'B1'"))
+            Assert.True(.ExecSQL("INSERT INTO [FML_BatchCardLine] ([BatchCardID], [ProductID]) SELECT [ID], 8 FROM [FML_BatchCard] WHERE [BatchNumber] = 'B1'"))
+        End With
+        Dim dicFormulas As New Dictionary(Of String, Long)
+        Dim dicBatches As New Dictionary(Of String, Long)
+
+        Assert.Equal(3L, clsProduct.AssessFormulasForProduct(5, typConnection, Nothing, Nothing, dicFormulas))
+        ' Two open cards and their three rows with lines (B3 has none: one row).
+        Assert.Equal(5L, clsProduct.AssesBatchCardsForProduct(5, typConnection, Nothing, Nothing, dicBatches))
+
+        Assert.Equal({"F1", "F2"}, dicFormulas.Keys.OrderBy(Function(k) k).ToArray())
+        Assert.Equal({"B1", "B3"}, dicBatches.Keys.OrderBy(Function(k) k).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
