@@ -87,4 +87,64 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductsTraceabilityRuleSaysWhetherItsUseByAndMadeDatesAreEntered()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        With typConnection.dbcConnector
+            ' A rule of its own ID: clsProductTraceability keeps each rule it reads by ID for the process.
+            Assert.True(.ExecSQL("INSERT INTO [Param] ([ID], [Param], [Code], [Description], [NumField2], [NumField3]) VALUES (960014, 'PROD_TRACEABILITY', 'USEBY', 'Use-by date', @Yes, 0)", New Hashtable From {{"@Yes", clsYesNoVar.Yes(typConnection)}}))
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [TraceabilityID]) VALUES ('MILK', 'Milk', 960014)"))
+            lProductID = .Identity
+        End With
+
+        Assert.Equal(960014L, clsProduct.GetProductTraceability(lProductID, typConnection))
+        Assert.True(clsProduct.IsTracableByUseBy(lProductID, typConnection))
+        Assert.False(clsProduct.IsTracableByMFGDate(lProductID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsPictureIsSavedWithItAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typProduct As New cls_Product With {.Code = "CHAIR", .LongDescription = "Chair"}
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+        Assert.Null(clsProduct.GetProductImage(typProduct.ID, typConnection))
+
+        typProduct.ProductImage = New System.Drawing.Bitmap(40, 20)
+        typProduct._ImageHasChanged = True
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection, False, True))
+
+        Dim imgRead As System.Drawing.Image = clsProduct.GetProductImage(typProduct.ID, typConnection)
+        Assert.NotNull(imgRead)
+        Assert.True(imgRead.Width > 1)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AGridsTargetColumnIsHeadedWithTheProductsTargetWeightAndUnit()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('FLOUR', 'Flour')"))
+            lProductID = .Identity
+            Dim lBagID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "BAG", 0)
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([PrincipalID], [ProductID], [UOMID], [ConversionQty], [TargetWeight], [DeclaredWeight]) VALUES (-1, @ProductID, @UOMID, 1, 25.1, 25)", New Hashtable From {{"@ProductID", lProductID}, {"@UOMID", lBagID}}))
+        End With
+        ' The stock units of principal -1 are kept by product ID for the process.
+        clsProdAltUOM.ClearProdAltUOMCache(typConnection)
+        Dim grdGrid As New ICSGrid.StdGrid
+        Dim tsStyle As New System.Windows.Forms.DataGridTableStyle
+        tsStyle.GridColumnStyles.Add(New System.Windows.Forms.DataGridTextBoxColumn With {.MappingName = "ProductDesc", .Width = 200})
+        tsStyle.GridColumnStyles.Add(New System.Windows.Forms.DataGridTextBoxColumn With {.MappingName = "TargetAmount", .Width = 50})
+        grdGrid.TableStyles.Add(tsStyle)
+
+        Assert.True(clsProduct.SetTargetAmountColumn(lProductID, grdGrid, True, typConnection))
+
+        Dim colTarget As System.Windows.Forms.DataGridColumnStyle = grdGrid.TableStyles(0).GridColumnStyles(1)
+        Assert.Equal("Target (" & typConnection.mlpProcessor.FormatNumber(25.1, "Round_3") & " BAG)", colTarget.HeaderText)
+        Assert.Equal(100, colTarget.Width)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
