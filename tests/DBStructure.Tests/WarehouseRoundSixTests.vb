@@ -147,4 +147,27 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductsStockHoldingForAnAdjustmentListsEachPalletInItsBinAndTheLooseRest()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        With typConnection.dbcConnector
+            ' The bin holds 100 (no principal): pallets of 30 and 50 and 20 loose; a despatched pallet is not counted.
+            Assert.True(.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [SOHQty] = 100 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(3)}}))
+            ' A bin of a type (not work in progress, which a user who is not a super user does not see).
+            Assert.True(.ExecSQL("UPDATE [WMS_BinLocation] SET [BinTypeID] = 3 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(1)}}))
+            For Each oPallet As Object() In {New Object() {"PAL-30", 30D, 0}, New Object() {"PAL-50", 50D, 0}, New Object() {"PAL-GONE", 40D, 1}}
+                Assert.True(.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [WarehouseID], [BinLocationID], [IsDespatched]) VALUES (@PalletNo, @WarehouseID, @BinID, @Gone)", New Hashtable From {{"@PalletNo", oPallet(0)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}, {"@Gone", oPallet(2)}}))
+                Assert.True(.ExecSQL("INSERT INTO [WMS_PackageLine] ([PackageID], [ProductID], [SerialBatch], [GradeID], [Quantity]) VALUES (@PackageID, @ProductID, '', 0, @Qty)", New Hashtable From {{"@PackageID", .Identity}, {"@ProductID", lIDs(2)}, {"@Qty", oPallet(1)}}))
+            Next
+        End With
+
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.chlHandler.UserID)
+        Dim dtsStock As DataSet = clsStockAdjustment.GetStockHolding(0, lIDs(2), lIDs(0), "", True, typConnection)
+
+        Assert.Equal({" 20", "PAL-30 30", "PAL-50 50"}, dtsStock.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("PalletNo").ToString & " " & CDec(r("SOHQty"))).OrderBy(Function(x) x).ToArray())
+        Assert.True(dtsStock.Tables(0).Rows.Cast(Of DataRow).All(Function(r) CLng(r("ID")) = lIDs(3) AndAlso CDec(r("OrigSOHQty")) = 100D))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
