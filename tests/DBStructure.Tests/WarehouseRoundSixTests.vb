@@ -170,4 +170,52 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStockTransactionIsRecordedCorrectedAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTransaction As New cls_WMS_StockTransaction With {.ProductID = 7, .WarehouseID = 2, .BinLocationID = 3, .Serial_Batch = "B1", .Qty = 5, .TransactionQty = 5,
+                                                                 .TransactionType = StockTransType.STOCKADJUST, .TransactionDate = Today, .DocumentDate = Today, .Reference = "Found"}
+        Assert.True(clsStockTransaction.InsertWMS_StockTransaction(typTransaction, typConnection))
+        Assert.True(typTransaction.ID > 0)
+
+        typTransaction.Qty = 4
+        typTransaction.Reference = "Recounted"
+        Assert.True(clsStockTransaction.UpdateWMS_StockTransaction(typTransaction, typConnection))
+
+        Dim typRead As cls_WMS_StockTransaction = clsStockTransaction.GetWMS_StockTransaction(typTransaction.ID, typConnection)
+        Assert.Equal("B1 4 Recounted", typRead.Serial_Batch & " " & CDec(typRead.Qty) & " " & typRead.Reference)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentsProductBatchIsRecordedCorrectedAndFoundWithTheDocument()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBatch As New cls_WMS_ProductBatch With {.DocumentType = ReferenceType.CUSTOMERORDER, .DocumentID = 9, .DocumentLineID = 4, .ProductID = 7, .SerialBatch = "B1", .Quantity = 3}
+        Assert.True(clsProductBatch.InsertWMS_ProductBatch(typBatch, typConnection, False))
+        typBatch.ID = CLng(clsProductBatch.GetDocumentBatches(ReferenceType.CUSTOMERORDER, 9, typConnection).Tables(0).Rows.Cast(Of DataRow).Single()("ID"))
+
+        typBatch.Quantity = 2
+        typBatch.TransactionDate = Today
+        Assert.True(clsProductBatch.UpdateWMS_ProductBatch(typBatch, typConnection))
+
+        Dim drwBatch As DataRow = clsProductBatch.GetDocumentBatches(ReferenceType.CUSTOMERORDER, 9, typConnection).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("B1 2 4", drwBatch("SerialBatch") & " " & CDec(drwBatch("Quantity")) & " " & drwBatch("DocumentLineID"))
+        Assert.Empty(clsProductBatch.GetDocumentBatches(ReferenceType.STOCKORDER, 9, typConnection).Tables(0).Rows)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReceiptsTransactionIsCorrected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTransaction As New cls_WMS_ReceiptTransaction With {.ReceiptID = 4, .DocumentDate = Today, .TransactionDate = Today, .TransactionQty = 3, .TransactionType = StockTransType.STOCKRECEIPT}
+        Assert.True(clsWMS_ReceiptTransaction.InsertWMS_ReceiptTransaction(typTransaction, typConnection))
+        typTransaction = clsWMS_ReceiptTransaction.GetWMS_ReceiptTransaction(" WHERE [ReceiptID] = 4", typConnection)
+
+        typTransaction.TransactionQty = 5
+        Assert.True(clsWMS_ReceiptTransaction.UpdateWMS_ReceiptTransaction(typTransaction, typConnection))
+
+        Assert.Equal(5D, CDec(clsWMS_ReceiptTransaction.GetWMS_ReceiptTransaction(" WHERE [ReceiptID] = 4", typConnection).TransactionQty))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
