@@ -2394,7 +2394,8 @@ GO
 CREATE TABLE [LockedProducts] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [ProductID] INT NOT NULL DEFAULT 0,
-    [SenderReceiverID] INT NOT NULL DEFAULT 0
+    [SenderReceiverID] INT NOT NULL DEFAULT 0,
+    [Code] NVARCHAR(50) NULL
 )
 GO
 -- Transport (TMS): container tracking statuses (eTMSContainerStatus in NumField1), read once per process by clsTMSContainerStatusVar.

@@ -218,4 +218,16 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ALockedProductsCodeIsFoundTakenByAnotherRowOnly()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [LockedProducts] ([ProductID], [SenderReceiverID], [Code]) VALUES (7, 3, 'LOCK-7')"))
+        Dim lID As Long = typConnection.dbcConnector.Identity
+
+        Assert.True(clsLockedProducts.IsExist_LockedProducts("LOCK-7", 0, typConnection))
+        Assert.False(clsLockedProducts.IsExist_LockedProducts("LOCK-7", lID, typConnection))
+        Assert.False(clsLockedProducts.IsExist_LockedProducts("LOCK-8", 0, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
