@@ -230,4 +230,29 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ANewPalletOfStockInItsBinIsSavedUnderItsReservedNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        Dim lNumberID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_PackageNumber] ([PackageNumber], [StatusID]) VALUES ('SSCC-1', @Reserved)", New Hashtable From {{"@Reserved", clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Reserved, typConnection)}}))
+            lNumberID = .Identity
+        End With
+        Dim typPallet As New cls_WMS_Package With {.PalletNo = "SSCC-1", .PackageNumberID = lNumberID, .WarehouseID = lIDs(0), .BinLocationID = lIDs(1)}
+        ' Six of the ten hinges already in the bin go onto the pallet: no stock moves.
+        typPallet.PackageLines.Add(New cls_WMS_PackageLine With {.ProductID = lIDs(2), .Quantity = 6, ._BinLocationID = lIDs(1), ._OrigPalletLineQuantity = 6})
+
+        Assert.True(clsPackage.MaintainPackages(New List(Of cls_WMS_Package) From {typPallet}, Today, typConnection))
+
+        Assert.True(typPallet.ID > 0)
+        With typConnection.dbcConnector
+            Dim drwNumber As DataRow = .GetDataSet("SELECT [PackageID], [StatusID] FROM [WMS_PackageNumber] WHERE [ID] = " & lNumberID).Tables(0).Rows(0)
+            Assert.Equal(typPallet.ID & " " & clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Used, typConnection), drwNumber("PackageID") & " " & drwNumber("StatusID"))
+            Assert.Equal(6D, CDec(.GetDataSet("SELECT [Quantity] FROM [WMS_PackageLine] WHERE [PackageID] = " & typPallet.ID).Tables(0).Rows.Cast(Of DataRow).Single()(0)))
+            Assert.Equal(0, .GetDataSet("SELECT [ID] FROM [WMS_StockTransaction]").Tables(0).Rows.Count)
+        End With
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
