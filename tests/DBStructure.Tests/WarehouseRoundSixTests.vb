@@ -255,4 +255,25 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStocktakeOfChosenProductsCountsOnlyThoseAndKeepsTheChoice()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = StockCountTests.SeedStatuses(typConnection)
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
+        With typConnection.dbcConnector
+            ' A second product of the same group in the same bin, not chosen.
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [ProductGroupID]) SELECT 'LATCH', 'Latch', [ProductGroupID] FROM [Product] WHERE [ID] = @ProductID", New Hashtable From {{"@ProductID", lIDs(2)}}))
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 4)", New Hashtable From {{"@ProductID", .Identity}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
+        End With
+        Dim typStocktake As New cls_Stocktake With {.Description = "Hinges", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .DateCreated = Now}
+        typStocktake.ProductSelections.Add(lIDs(2))
+
+        Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
+
+        Assert.Equal({lIDs(2)}, typConnection.dbcConnector.GetDataSet("SELECT [ProductID] FROM [StocktakeLine] WHERE [StocktakeID] = " & typStocktake.ID).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray())
+        Assert.Equal({lIDs(2)}, clsStocktake.GetStocktake(typStocktake.ID, True, typConnection).ProductSelections.ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
