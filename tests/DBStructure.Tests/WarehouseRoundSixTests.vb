@@ -276,4 +276,36 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AConsolidatedChargeRegeneratedOverALongerRangeTakesInTheLaterReceipt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPricedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", eStockOrderFinStatus.Priced)
+        TestDatabase.AddAutoNumber(typConnection, "WMS_CONSOL_CHARGE", "WMS_ConsolCharge", "ChargeNo", "CH")
+        Dim lOrderIDs As New List(Of Long)
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('BOX', 'Box')"))
+            Dim lProductID As Long = .Identity
+            For Each dteReceipt As Date In {New Date(2024, 5, 10), New Date(2024, 6, 10)}
+                Dim colOrder As New Hashtable From {{"@StatusID", clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)}, {"@FinStatusID", lPricedID}, {"@ReceiptDate", dteReceipt}}
+                Assert.True(.ExecSQL("INSERT INTO [StockOrder] ([OrderNo], [BackOrderNo], [PrincipalID], [WarehouseID], [StatusID], [FinancialStatusID], [ReceiptDate]) VALUES ('SO9', '00', 3, 2, @StatusID, @FinStatusID, @ReceiptDate)", colOrder))
+                lOrderIDs.Add(.Identity)
+                Assert.True(.ExecSQL("INSERT INTO [StockOrderLine] ([StockOrderID], [ProductID], [ServiceID], [ServiceUOMID], [ServiceQuantity]) VALUES (@OrderID, @ProductID, 8, 9, 5)", New Hashtable From {{"@OrderID", .Identity}, {"@ProductID", lProductID}}))
+            Next
+        End With
+        Dim typCharge As New cls_WMS_ConsolCharge With {.PrincipalID = 3, .WarehouseID = 2, .FromDate = New Date(2024, 5, 1), .ToDate = New Date(2024, 5, 31)}
+        Assert.True(clsWMSConsolCharge.InsertWMS_ConsolCharge(typCharge, typConnection))
+        typCharge = clsWMSConsolCharge.GetWMS_ConsolCharge(typCharge.ID, typConnection)
+
+        typCharge.ToDate = New Date(2024, 6, 30)
+        Assert.True(clsWMSConsolCharge.UpdateWMS_ConsolCharge(typCharge, typConnection, False, True))
+
+        With typConnection.dbcConnector
+            Assert.Equal(lOrderIDs.ToArray(), .GetDataSet("SELECT [DocumentID] FROM [WMS_ConsolChargeDoc] WHERE [ConsolChargeID] = " & typCharge.ID & " ORDER BY [DocumentID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray())
+            Assert.Equal(2, .GetDataSet("SELECT [ID] FROM [WMS_ConsolChargeSummary] WHERE [ConsolChargeID] = " & typCharge.ID).Tables(0).Rows.Count)
+            Dim lProcessedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", eStockOrderFinStatus.Processed)
+            Assert.True(.GetDataSet("SELECT [FinancialStatusID] FROM [StockOrder]").Tables(0).Rows.Cast(Of DataRow).All(Function(r) CLng(r(0)) = lProcessedID))
+        End With
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
