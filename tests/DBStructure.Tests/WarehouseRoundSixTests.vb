@@ -308,4 +308,32 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnAssetMovedToAnotherParentLeavesTheOldOneAndIsNumberedUnderTheNew()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For nType As Integer = 1 To 6
+            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
+        Next
+        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
+        TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
+        Dim typTruck As New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today, .PurchaseCost = 900}
+        Dim typTrailer As New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today, .PurchaseCost = 500}
+        Assert.True(clsAsset.InsertAMS_Asset(typTruck, typConnection))
+        Assert.True(clsAsset.InsertAMS_Asset(typTrailer, typConnection))
+        Dim typTyre As New cls_AMS_Asset With {.ProductID = 2, .ParentID = typTruck.ID, .PurchaseDate = Today, .PurchaseCost = 100}
+        Assert.True(clsAsset.InsertAMS_Asset(typTyre, typConnection))
+
+        typTyre = clsAsset.GetAMS_Asset(typTyre.ID, typConnection)
+        typTyre.ParentID = typTrailer.ID
+        Assert.True(clsAsset.UpdateAMS_Asset(typTyre, typConnection))
+
+        Assert.Empty(clsSubAsset.GetSubAssets(typTruck.ID, typConnection))
+        Assert.Equal({typTyre.ID}, clsSubAsset.GetSubAssets(typTrailer.ID, typConnection).ToArray())
+        ' The old link is kept, switched off with the date it was removed.
+        Dim drwOld As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [Active], [RemovedDate] FROM [AMS_SubAsset] WHERE [ParentID] = " & typTruck.ID).Tables(0).Rows(0)
+        Assert.Equal(0, CInt(drwOld("Active")))
+        Assert.Equal(Today, CDate(drwOld("RemovedDate")).Date)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
