@@ -336,4 +336,25 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AWarehousesBinsAreRecountedFromTheStockTheyHold()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        Dim lEachID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "EA", 0)
+        With typConnection.dbcConnector
+            ' Ten hinges of 0.5 volume and 2 weight each; the bin shows an old, wrong use.
+            Assert.True(.ExecSQL("UPDATE [Product] SET [SOH_UOMID] = @UOMID WHERE [ID] = @ProductID", New Hashtable From {{"@UOMID", lEachID}, {"@ProductID", lIDs(2)}}))
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty], [Volume], [Weight]) VALUES (@ProductID, @UOMID, 1, 0.5, 2)", New Hashtable From {{"@UOMID", lEachID}, {"@ProductID", lIDs(2)}}))
+            Assert.True(.ExecSQL("UPDATE [WMS_BinLocation] SET [VolumeUse] = 99, [WeightUse] = 99, [QuantityUse] = 99 WHERE [ID] = @BinID", New Hashtable From {{"@BinID", lIDs(1)}}))
+        End With
+        ' Warehouses are kept by bin for the process.
+        clsWarehouse_Cached.Reset(typConnection)
+
+        Assert.True(clsBinUsage.UpdateTotalUsedInBins(typConnection, 0, lIDs(0)))
+
+        Dim drwBin As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [VolumeUse], [WeightUse], [QuantityUse] FROM [WMS_BinLocation] WHERE [ID] = " & lIDs(1)).Tables(0).Rows(0)
+        Assert.Equal("5 20 10", CDec(drwBin("VolumeUse")) & " " & CDec(drwBin("WeightUse")) & " " & CDec(drwBin("QuantityUse")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
