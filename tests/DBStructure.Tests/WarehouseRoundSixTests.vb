@@ -357,4 +357,23 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductsGradedStockInAWarehouseIsSummedAndItsPlaceThereChecked()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        With typConnection.dbcConnector
+            ' Beside the ten ungraded hinges, 3 and 4 in two grades.
+            For Each oGrade As Object() In {New Object() {5, 3D}, New Object() {6, 4D}}
+                Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [GradeID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, @GradeID, @Qty)",
+                                     New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}, {"@GradeID", oGrade(0)}, {"@Qty", oGrade(1)}}))
+            Next
+            Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty]) VALUES (@ProductID, @WarehouseID, 17)", New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}}))
+        End With
+
+        Assert.Equal(7D, clsProductWarehouse.getGradedQty(lIDs(0), lIDs(2), typConnection))
+        Assert.True(clsProductWarehouse.IsValidProductInProdWH(lIDs(2), lIDs(0), typConnection, False))
+        Assert.False(clsProductWarehouse.IsValidProductInProdWH(lIDs(2), lIDs(0) + 1, typConnection, False))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
