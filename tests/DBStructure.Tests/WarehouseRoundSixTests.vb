@@ -376,4 +376,46 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ACorrectedCountReplacesTheEnteredOneInItsLinesCountedQuantity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = StockCountTests.SeedStatuses(typConnection)
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        Dim lStocktakeID, lLineID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Stocktake] ([Description], [WarehouseID], [StocktakeStatusID], [DateCreated]) VALUES ('Aisle A', @WarehouseID, @StatusID, GETDATE())", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@StatusID", dicStatus(eStocktakeStatus.Generated)}}))
+            lStocktakeID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [StocktakeLine] ([StocktakeID], [WHBatchBinID], [WarehouseID], [BinLocationID], [ProductID], [SOHQty], [PageNo], [LineNo]) VALUES (@StocktakeID, @BatchBinID, @WarehouseID, @BinID, @ProductID, 10, 1, 1)",
+                                 New Hashtable From {{"@StocktakeID", lStocktakeID}, {"@BatchBinID", lIDs(3)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}, {"@ProductID", lIDs(2)}}))
+            lLineID = .Identity
+        End With
+        Dim typCount As New cls_StocktakeLineCount With {.StocktakeID = lStocktakeID, .CountQty = 6, .EnteredQty = 6}
+        typCount.StocktakeLine = New cls_StocktakeLine With {.StocktakeID = lStocktakeID, .WarehouseID = lIDs(0), .BinLocationID = lIDs(1), .ProductID = lIDs(2)}
+        Assert.True(clsStocktakeLineCount.InsertStocktakeLineCount(typCount, typConnection))
+        typCount = clsStocktakeLineCount.GetStocktakeLineCount(CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StocktakeLineCount]").Tables(0).Rows(0)(0)), typConnection)
+
+        typCount.CountQty = 8
+        typCount.EnteredQty = 8
+        Assert.True(clsStocktakeLineCount.UpdateStocktakeLineCount(typCount, typConnection))
+
+        Assert.Equal(8.0, clsStocktakeLineCount.GetStocktakeLineCount(typCount.ID, typConnection).CountQty)
+        Assert.Equal(8D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = " & lLineID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockRevaluationIsRecordedAndItsNewCostCorrected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typRevaluation As New cls_WMS_StockRevaluation With {.ProductID = 7, .WarehouseID = 2, .PrevCostPrice = 4, .NewCostPrice = 5, .SOHQty = 10, .UpdatedDate = Today}
+        Assert.True(clsWMS_StockRevaluation.InsertWMS_StockRevaluation(typRevaluation, typConnection))
+        typRevaluation = clsWMS_StockRevaluation.GetWMS_StockRevaluation(" WHERE [ProductID] = 7", typConnection)
+
+        typRevaluation.NewCostPrice = 5.5
+        Assert.True(clsWMS_StockRevaluation.UpdateWMS_StockRevaluation(typRevaluation, typConnection))
+
+        Dim typRead As cls_WMS_StockRevaluation = clsWMS_StockRevaluation.GetWMS_StockRevaluation(typRevaluation.ID, typConnection)
+        Assert.Equal("4 5.5 10", typRead.PrevCostPrice & " " & typRead.NewCostPrice & " " & typRead.SOHQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
