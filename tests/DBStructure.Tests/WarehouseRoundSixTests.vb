@@ -418,4 +418,30 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AReOrderLinesQuantityIsChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsStockReOrderLine.InsertStockReOrderLine(New cls_StockReOrderLine With {.StockReOrderID = 4, .ProductID = 8, .WarehouseID = 1, .OrderQty = 24}, typConnection))
+        Dim typLine As cls_StockReOrderLine = clsStockReOrderLine.GetStockReOrderLine(" WHERE [ProductID] = 8", typConnection)
+
+        typLine.OrderQty = 36
+        Assert.True(clsStockReOrderLine.UpdateStockReOrderLine(typLine, typConnection))
+
+        Assert.Equal(36D, clsStockReOrderLine.GetStockReOrderLine(typLine.ID, typConnection).OrderQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStocktakesDepartmentIsSavedThenChangedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsStocktakeDepartment.SaveStocktakeDepartment(New cls_StocktakeDepartment With {.StocktakeID = 4, .DepartmentID = 2}, typConnection))
+        Dim typDepartment As cls_StocktakeDepartment = clsStocktakeDepartment.GetStocktakeDepartment(" WHERE [StocktakeID] = 4", typConnection)
+
+        typDepartment.DepartmentID = 3
+        Assert.True(clsStocktakeDepartment.SaveStocktakeDepartment(typDepartment, typConnection))
+
+        Assert.Equal({3}, typConnection.dbcConnector.GetDataSet("SELECT [DepartmentID] FROM [StocktakeDepartment]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
