@@ -444,4 +444,24 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductEditedInASecondLanguageKeepsThatTextApartAndItsBaseText()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typProduct As New cls_Product With {.Code = "CHAIR", .LongDescription = "Chair"}
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+
+        ' Edited twice in language 2: one row of its own, the product's own text untouched.
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typProduct.LongDescription = "Stuhl"
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection, False, True))
+        typProduct.LongDescription = "Sessel"
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection, False, True))
+
+        Dim drwText As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [LongDescription], [LanguageID] FROM [Product_ML] WHERE [ProductID] = " & typProduct.ID).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("Sessel 2", drwText("LongDescription") & " " & drwText("LanguageID"))
+        Assert.Equal("Chair", CStr(typConnection.dbcConnector.GetDataSet("SELECT [LongDescription] FROM [Product] WHERE [ID] = " & typProduct.ID).Tables(0).Rows(0)(0)))
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
