@@ -464,4 +464,45 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnAssetProductEditedInASecondLanguageKeepsThatTextApart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsAMS_Product.InsertAMS_Product(New cls_AMS_Product With {.Code = "LAPTOP", .Description = "Laptop", .Brand = "Acme"}, typConnection))
+        Dim typProduct As cls_AMS_Product = clsAMS_Product.GetAMS_Product(" WHERE [AMS_Product].[Code] = 'LAPTOP'", typConnection)
+
+        ' The calling program keeps the handler's language and its own in step.
+        Dim iLanguageID As Integer = Mod_GlobalVariables.sysInfo.CurrentLanguageID
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        Mod_GlobalVariables.sysInfo.CurrentLanguageID = 2
+        typProduct.Description = "Tragbarer Rechner"
+        Try
+            Assert.True(clsAMS_Product.UpdateAMS_Product(typProduct, typConnection))
+        Finally
+            Mod_GlobalVariables.sysInfo.CurrentLanguageID = iLanguageID
+        End Try
+
+        Dim drwText As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [Description], [LanguageID] FROM [AMS_Product_ML] WHERE [AMS_ProductID] = " & typProduct.ID).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("Tragbarer Rechner 2", drwText("Description") & " " & drwText("LanguageID"))
+        Assert.Equal("Laptop", CStr(typConnection.dbcConnector.GetDataSet("SELECT [Description] FROM [AMS_Product] WHERE [ID] = " & typProduct.ID).Tables(0).Rows(0)(0)))
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABinEditedInASecondLanguageKeepsThatTextApart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        Dim typBin As cls_WMS_BinLocation = clsBinLocation.GetWMS_BinLocation(lIDs(1), typConnection, True)
+
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+        typBin.Description = "Gang A"
+        Assert.True(clsBinLocation.UpdateBinLocation(typBin, typConnection))
+
+        Dim drwText As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [Description], [LanguageID] FROM [WMS_BinLocation_ML] WHERE [WMS_BinLocationID] = " & lIDs(1)).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("Gang A 2", drwText("Description") & " " & drwText("LanguageID"))
+        Assert.Equal("Aisle A", CStr(typConnection.dbcConnector.GetDataSet("SELECT [Description] FROM [WMS_BinLocation] WHERE [ID] = " & lIDs(1)).Tables(0).Rows(0)(0)))
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
