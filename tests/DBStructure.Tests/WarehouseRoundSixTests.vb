@@ -505,4 +505,27 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APalletSplitLineByLineGoesOntoTheNextFreeNumberAndQueuesBothLabels()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim typPackage As cls_WMS_Package = WarehouseTests.SavePackageOfTheTenInBinA(typConnection, lIDs)
+        Dim typFree As New cls_WMS_PackageNumber With {.PackageNumber = "PAL0002", .BarCode = "00093000000002", .StatusID = CLng(clsPackageNumberStatusVar.GetValue(ePackageNumberStatus.Available, typConnection))}
+        Assert.True(clsPackageNumber.InsertWMS_PackageNumber(typFree, typConnection))
+        typPackage = clsPackage.GetWMS_Package(typConnection, typPackage.ID, False, True)
+        ' Four of the ten stay, six move.
+        typPackage.PackageLines(0).Quantity = 4
+        typPackage.PackageLines(0)._NewPackageQuantity = 6
+
+        Assert.True(clsPackage.SplitPackageMultiLine(typPackage, 4, 1, False, typConnection, 0))
+
+        Dim lNewID As Long = clsPackageNumber.GetWMS_PackageNumber(typFree.ID, typConnection).PackageID
+        Assert.Equal(4D, clsPackage.GetPackageLineTotalItemQuantity(typPackage.ID, typConnection))
+        Assert.Equal(6D, clsPackage.GetPackageLineTotalItemQuantity(lNewID, typConnection))
+        Assert.Equal("PAL0002", clsPackage.GetWMS_Package(typConnection, lNewID, False).PalletNo)
+        Assert.Equal({typPackage.ID, lNewID}, typConnection.dbcConnector.GetDataSet("SELECT [DocumentID] FROM [PrintRequest] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray())
+        Assert.Equal(10D, CDec(typConnection.dbcConnector.GetDataSet("SELECT SUM([SOHQty]) FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
