@@ -528,4 +528,19 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStockOrderLeftLockedIsUnlocked()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The stock order lock type (NumField1 59, as the receipt revert routines look it up).
+        Dim lLockTypeID As Long = TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "STOCK_ORDER", 59)
+        Assert.True(clsRecordLock.LockRecord(lLockTypeID, 9L, typConnection))
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RecordLock]").Tables(0).Rows.Count)
+
+        clsStockOrder.UnlockStockOrder(9, typConnection)
+
+        Assert.Equal(DBConnector.TrueFalseErrorType.False, clsRecordLock.CheckLock(lLockTypeID, 9L, False, typConnection))
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RecordLock]").Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
