@@ -1077,17 +1077,19 @@ Public Class clsBinUsage
         Dim olstProducts As New List(Of cls_BinUsage)
 
         Try
-            Dim typTempProduct As New cls_BinUsage
             Dim strSQL As String = ""
             strSQL = GetSQL_GetProductsInBin(lBinLocationID, typConnection)
             Dim dstTemp As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
             If typConnection.dbcConnector.DatasetIsEmpty(dstTemp) = TrueFalseErrorType.False Then
-                typTempProduct.BinLocationID = CLng(dstTemp.Tables(0).Rows(0)("BinLocationID").ToString())
-                typTempProduct.ProductID = CLng(dstTemp.Tables(0).Rows(0)("ProductID").ToString())
-                typTempProduct.Quantity = CDec(dstTemp.Tables(0).Rows(0)("SOHQty").ToString())
-                typTempProduct.Volume = CDbl(dstTemp.Tables(0).Rows(0)("Volume").ToString())
-                typTempProduct.Weight = CDbl(dstTemp.Tables(0).Rows(0)("Weight").ToString)
-                olstProducts.Add(typTempProduct)
+                For Each drwProduct As DataRow In dstTemp.Tables(0).Rows
+                    Dim typTempProduct As New cls_BinUsage
+                    typTempProduct.BinLocationID = CLng(drwProduct("BinLocationID").ToString())
+                    typTempProduct.ProductID = CLng(drwProduct("ProductID").ToString())
+                    typTempProduct.Quantity = CDec(drwProduct("SOHQty").ToString())
+                    typTempProduct.Volume = CDbl(drwProduct("Volume").ToString())
+                    typTempProduct.Weight = CDbl(drwProduct("Weight").ToString)
+                    olstProducts.Add(typTempProduct)
+                Next
             End If
         Catch excep As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, excep, vbCritical)
@@ -1111,7 +1113,7 @@ Public Class clsBinUsage
             strSQL += " FROM WMS_ProdWHBatchBin PB "
             strSQL += " LEFT JOIN Product AS PR ON PR.ID = PB.ProductID  "
             strSQL += " LEFT JOIN ProdAltUOM AS PUOM ON ( PUOM.UOMID = PR.SOH_UOMID AND PUOM.ProductID = PR.ID ) "
-            strSQL += "   WHERE PB.BinLocationID > 0 "
+            strSQL += "   WHERE PB.BinLocationID = " & lBinLocationID
             strSQL += "  AND PB.SOHQty <> 0  "
             strSQL += "  GROUP By PB.binlocationID, PB.ProductID  "
             strSQL += "  Order By PB.binlocationID, PB.ProductID"

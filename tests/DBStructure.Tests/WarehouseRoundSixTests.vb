@@ -543,4 +543,33 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ABinsProductsAreListedWithTheRoomTheyTake()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        Dim lEachID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "EA", 0)
+        Dim lBinBID, lLatchID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (@WarehouseID, 'B-01', 'Aisle B')", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
+            lBinBID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('LATCH', 'Latch')"))
+            lLatchID = .Identity
+            For Each lProductID As Long In {lIDs(2), lLatchID}
+                Assert.True(.ExecSQL("UPDATE [Product] SET [SOH_UOMID] = @UOMID WHERE [ID] = @ProductID", New Hashtable From {{"@UOMID", lEachID}, {"@ProductID", lProductID}}))
+                Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty], [Volume], [Weight]) VALUES (@ProductID, @UOMID, 1, 0.5, 2)", New Hashtable From {{"@UOMID", lEachID}, {"@ProductID", lProductID}}))
+            Next
+            ' Bin A holds the ten hinges; bin B two hinges and three latches.
+            For Each oStock As Object() In {New Object() {lIDs(2), 2D}, New Object() {lLatchID, 3D}}
+                Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, @Qty)",
+                                     New Hashtable From {{"@ProductID", oStock(0)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lBinBID}, {"@Qty", oStock(1)}}))
+            Next
+        End With
+
+        Dim lstProducts As List(Of cls_BinUsage) = clsBinUsage.GetBinUseageProductList(lBinBID, typConnection)
+
+        Assert.Equal({lBinBID & " " & lIDs(2) & " 2 1 4", lBinBID & " " & lLatchID & " 3 1.5 6"},
+                     lstProducts.Select(Function(p) p.BinLocationID & " " & p.ProductID & " " & p.Quantity & " " & p.Volume & " " & p.Weight).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
