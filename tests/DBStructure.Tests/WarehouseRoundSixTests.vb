@@ -572,4 +572,28 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AGridShowsTheBatchColumnsTheProductsTraceabilityRuleAsksFor()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' A rule of its own ID (rules are kept by ID for the process): batch and use-by entered, no made date.
+        Dim lYesID As Long = clsYesNoVar.Yes(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([ID], [Param], [Code], [Description], [NumField1], [NumField2], [NumField3]) VALUES (960015, 'PROD_TRACEABILITY', 'BATCHUSEBY', 'Batch and use-by', @Yes, @Yes, 0)", New Hashtable From {{"@Yes", lYesID}}))
+        Dim grdGrid As New ICSGrid.StdGrid
+        Dim tsStyle As New System.Windows.Forms.DataGridTableStyle
+        For Each sColumn As String In {"SerialBatch", "UseByDate", "MfgDate", "GradeDesc"}
+            tsStyle.GridColumnStyles.Add(New System.Windows.Forms.DataGridTextBoxColumn With {.MappingName = sColumn, .Width = If(sColumn = "GradeDesc", 120, 0)})
+        Next
+        grdGrid.TableStyles.Add(tsStyle)
+
+        clsProductTraceability.SetBatchColumnVisibility(grdGrid, 960015, typConnection)
+
+        Dim colStyles = grdGrid.TableStyles(0).GridColumnStyles
+        Assert.Equal(75, colStyles(1).Width)
+        Assert.Equal(0, colStyles(2).Width)
+        ' The batch column is shown and takes the grid's spare room (at least 100).
+        Assert.True(colStyles(0).Width >= 100)
+        Assert.Equal(90, colStyles(3).Width)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
