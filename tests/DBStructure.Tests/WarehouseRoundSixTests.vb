@@ -596,4 +596,22 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ProductsCustomFieldsAreListedAndAFirstFieldAlreadyTakenIsFound()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each oProduct As Object() In {New Object() {7L, "RED-01"}, New Object() {8L, "BLU-01"}}
+            Dim typFields As New cls_ProductCustomFields With {.ProductID = CLng(oProduct(0))}
+            typFields.CustomFieldValues.Add(New cls_ProductCustomField With {.CustomFieldNo = 1, .CustomField = CStr(oProduct(1))})
+            Assert.True(clsProductCustomField.SaveProductCustomField(typFields, typConnection))
+        Next
+
+        Dim lstFields As List(Of cls_ProductCustomFields) = clsProductCustomField.GetProductCustomFieldList(" WHERE [ProductID] IN (7, 8)", typConnection)
+
+        Assert.Equal({7L, 8L}, lstFields.Select(Function(f) f.ProductID).OrderBy(Function(l) l).ToArray())
+        Dim lRedID As Long = lstFields.Single(Function(f) f.ProductID = 7).ID
+        Assert.True(clsProductCustomField.IsExist_ProductCustomField("RED-01", typConnection))
+        Assert.False(clsProductCustomField.IsExist_ProductCustomField("RED-01", typConnection, lRedID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
