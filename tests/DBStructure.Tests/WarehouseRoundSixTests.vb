@@ -614,4 +614,21 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AWarehouseFilterTakesInItsActiveChildWarehousesExceptForAStockCount()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ProductTests.AddPreference(typConnection, "WAREHOUSE", "PARENT_CHILD_WAREHOUSE_FUNCTIONALITY", clsYesNoVar.Yes(typConnection))
+        Dim lParentID, lChildID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [Active]) VALUES ('MAIN', 'Main', 1)"))
+            lParentID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [Active], [ParentWarehouseID]) VALUES ('ANNEX', 'Annex', 1, @ParentID), ('OLD', 'Closed annex', 0, @ParentID)", New Hashtable From {{"@ParentID", lParentID}}))
+            lChildID = CLng(.GetDataSet("SELECT [ID] FROM [WMS_Warehouse] WHERE [Code] = 'ANNEX'").Tables(0).Rows(0)(0))
+        End With
+
+        Assert.Equal(" AND  WarehouseID IN (" & lParentID & " , " & lChildID & " )", clsWarehouse.WarehouseGenerateWhere(lParentID, "Active = 1", ICS_Enums.enumFormOpeningMode.NormalMode, typConnection))
+        Assert.Equal(" WarehouseID = " & lParentID, clsWarehouse.WarehouseGenerateWhere(lParentID, "", ICS_Enums.enumFormOpeningMode.StockCount, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
