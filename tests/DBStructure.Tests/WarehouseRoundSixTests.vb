@@ -631,4 +631,27 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductWarehousesBinRangesAreEditedAndListedByRank()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim typProdWH As New cls_WMS_ProdWH With {.ProductID = lIDs(3), .WarehouseID = lIDs(0), .PrincipalID = 5, .BinLocationID = lIDs(1)}
+        typProdWH.BinRanges = {New cls_WMS_ProdWHBinRange With {.Ranking = 1, .BinLocationFromID = lIDs(1), .BinLocationToID = lIDs(1), .MaxStockLevel = 40},
+                               New cls_WMS_ProdWHBinRange With {.Ranking = 2, .BinLocationFromID = lIDs(2), .BinLocationToID = lIDs(2), .MaxStockLevel = 20}}
+        Assert.True(clsProductWarehouse.InsertWMS_ProdWH(typConnection, typProdWH))
+        typProdWH = clsProductWarehouse.GetWMS_ProdWH(typConnection, " WHERE [PrincipalID] = 5", True)
+        clsProductWarehouseBinRange.GetProductWarehouseBinRanges(typProdWH, typConnection)
+
+        ' The first range is dropped and the second becomes first.
+        typProdWH.BinRanges(0)._IsDeleted = True
+        typProdWH.BinRanges(1).Ranking = 1
+        Assert.True(clsProductWarehouse.UpdateWMS_ProdWH(typProdWH, typConnection))
+
+        Dim dtsRanges As DataSet = clsProductWarehouseBinRange.GetProductWarehouseBinRanges(typProdWH, typConnection)
+        Dim drwRange As DataRow = dtsRanges.Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(lIDs(2) & " 1 20", drwRange("BinLocationFromID") & " " & drwRange("Ranking") & " " & CDec(drwRange("MaxStockLevel")))
+        Assert.Equal(lIDs(2), typProdWH.BinRanges.Single().BinLocationFromID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
