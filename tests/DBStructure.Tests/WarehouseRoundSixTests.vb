@@ -654,4 +654,35 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStockListingHidesItsZeroLinesWhenTheWarehouseDefaultsSaySo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ProductTests.AddPreference(typConnection, "WMS_GEN_DEFAULTS", "HIDE_ZERO_LINES", clsYesNoVar.Yes(typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [ClientPreferences] SET [Hide] = 1 WHERE [FieldName] = 'HIDE_ZERO_LINES'"))
+        Dim chkHideZeroLines As New AdvancedTextBox.StdCheckBox
+
+        clsWarehouse.chkHideZeroLinesInitialise(Nothing, chkHideZeroLines, WMS_CommonFunction.e_SystemType.WMS, False, typConnection)
+
+        Assert.True(chkHideZeroLines.Checked)
+        Assert.Equal(" AND  NOT (SOHQty = 0 AND CommittedQty = 0 AND OnOrderQty = 0)  ", clsWarehouse.chkHideZeroLinesGenerateWhere(chkHideZeroLines, "WarehouseID = 2", typConnection))
+        ' A stock order's listing shows the box unticked.
+        Dim chkOrderLines As New AdvancedTextBox.StdCheckBox
+        clsWarehouse.chkHideZeroLinesInitialise(Nothing, chkOrderLines, WMS_CommonFunction.e_SystemType.WMS, True, typConnection)
+        Assert.Equal("", clsWarehouse.chkHideZeroLinesGenerateWhere(chkOrderLines, "", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheWarehouseColumnsOfAProductListTheActiveWarehouses()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [Active], [SingleBinProduct]) VALUES ('MAIN', 'Main', 1, 1), ('OLD', 'Closed', 0, 0)"))
+
+        Dim dtbColumns As DataTable = clsProductWarehouse.GetWarehousesColumns(typConnection).Tables(0)
+
+        Dim drwMain As DataRow = dtbColumns.Rows.Cast(Of DataRow).Single(Function(r) r("WarehouseCode").ToString = "MAIN")
+        Assert.Equal("Main 1 0", drwMain("WarehouseDesc") & " " & drwMain("SingleBinProduct") & " " & drwMain("Select"))
+        Assert.DoesNotContain(dtbColumns.Rows.Cast(Of DataRow), Function(r) r("WarehouseCode").ToString = "OLD")
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
