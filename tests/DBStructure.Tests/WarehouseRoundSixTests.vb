@@ -685,4 +685,26 @@ Public Class WarehouseRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStockOnlyBoxReadsCustomersOrOwnStockByWhetherACustomerIsChosen()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim chkOwnStockOnly As New System.Windows.Forms.CheckBox
+
+        clsProduct.SetOwnStockOnlyText(9, chkOwnStockOnly, typConnection)
+        Assert.Equal("Customer's Stock Only", chkOwnStockOnly.Text)
+        clsProduct.SetOwnStockOnlyText(0, chkOwnStockOnly, typConnection)
+        Assert.Equal("Own stock only", chkOwnStockOnly.Text)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductStylesSalesUnitIsTheOneItsProductsAreSoldIn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [ProductStyleID], [Sales_UOMID]) VALUES ('TEE-S', 'Tee small', 4, 12), ('TEE-M', 'Tee medium', 4, 12)"))
+
+        Assert.Equal(12L, clsProductStyle.GetProductStyleSalesUOM(4, typConnection))
+        Assert.Equal(0L, clsProductStyle.GetProductStyleSalesUOM(5, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
