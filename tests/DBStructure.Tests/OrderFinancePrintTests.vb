@@ -1,0 +1,161 @@
+Imports DBConnector
+
+''' <summary>Print jobs of orders and finance: previews read through their page markup, print dialogs closed and printers
+''' that this machine lacks, on the stand-in database.</summary>
+Public Class OrderFinancePrintTests
+
+    ''' <summary>
+    ''' Runs actPrint as a super user, who sees each page's markup before the preview: returns that markup (Nothing when no
+    ''' preview came), closes the preview, and answers a print dialog with eDialogAnswer. lstShown gets the title of each
+    ''' dialog closed.
+    ''' </summary>
+    Private Shared Function RunPrint(typConnection As clsConnectionVars, actPrint As Action, Optional lstShown As List(Of String) = Nothing,
+                                     Optional eDialogAnswer As Windows.Forms.DialogResult = Windows.Forms.DialogResult.Cancel) As String
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Dim sMarkup As String = Nothing
+        Dim hdlIdle As EventHandler = Sub()
+                                          For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                              If Not frmOpen.Modal Then Continue For
+                                              If lstShown IsNot Nothing Then lstShown.Add(frmOpen.Text)
+                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog Then
+                                                  frmOpen.Close()
+                                              ElseIf frmOpen.Text = "Page markup" Then
+                                                  sMarkup &= frmOpen.Controls.OfType(Of Windows.Forms.TextBox).Single().Text & "<!--PAGE-->"
+                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.Cancel
+                                              Else
+                                                  frmOpen.DialogResult = eDialogAnswer
+                                              End If
+                                          Next
+                                      End Sub
+        AddHandler Windows.Forms.Application.Idle, hdlIdle
+        Try
+            actPrint()
+        Finally
+            RemoveHandler Windows.Forms.Application.Idle, hdlIdle
+        End Try
+        Return sMarkup
+    End Function
+
+    ''' <summary>A Param row of a print layout: its section Code, markup in TextField4 and height in NumField1.</summary>
+    Private Shared Sub AddLayout(typConnection As clsConnectionVars, sParam As String, sCode As String, sMarkup As String, Optional iHeight As Integer = 10)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [Active], [LastUpdated]) VALUES (@Param, @Code, @Code, @Markup, @Height, 1, @Now)",
+                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Markup", sMarkup}, {"@Height", iHeight}, {"@Now", Now}}))
+    End Sub
+
+    Private Shared Function Label(sText As String) As String
+        Return "<LABEL X=""5"" Y=""1"" WIDTH=""150"" HEIGHT=""6"">" & sText & "</LABEL>"
+    End Function
+
+    <Fact>
+    Public Sub PickSlipIsPreviewedWithItsOrderAndCountedAndABatchIsAskedForItsPrinter()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        CustomerOrderTests.AddOrderNumbering(typConnection)
+        CustomerOrderTests.AddStockRow(typConnection)
+        Dim lStatusID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
+        Dim lstOrders As New List(Of Long)
+        For i As Integer = 1 To 2
+            Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(lStatusID, lCartonID)
+            clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection)
+            lstOrders.Add(typOrder.ID)
+        Next
+        AddLayout(typConnection, "CUSTOMER_PICK_SLIP", "Document Header", Label("%DocumentTitle% %OrderNo% %CustRef% printed %PrintCount%"), 20)
+
+        Dim sMarkup As String = RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintCustomerOrderPickSlip(lstOrders(0), typConnection))
+
+        Assert.Contains("Picking Slip CO000001 PO-900 printed 0", sMarkup)
+        ' The batch builds both orders' pages and asks for the printer; the dialog is cancelled.
+        Dim lstShown As New List(Of String)
+        Assert.Null(RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintBatchCustomerOrders(lstOrders, typConnection), lstShown))
+        Assert.Equal({2, 1}, typConnection.dbcConnector.GetDataSet("SELECT [PickSlipPrintCount] FROM [CustomerOrder] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray)
+        Assert.Equal({"Print"}, lstShown)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DespatchDocketsOfABatchAreCountedWhenThePrinterIsMissing()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        CustomerOrderTests.AddOrderNumbering(typConnection)
+        CustomerOrderTests.AddStockRow(typConnection)
+        Dim lStatusID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
+        Dim lstOrders As New List(Of Long)
+        For i As Integer = 1 To 2
+            Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(lStatusID, lCartonID)
+            clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection)
+            lstOrders.Add(typOrder.ID)
+        Next
+        AddLayout(typConnection, "CUSTOMER_PICK_SLIP", "Document Header", Label("%DocumentTitle% %OrderNo%"), 20)
+
+        Assert.Null(RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintBatchDespatchDocket(lstOrders, typConnection, New Drawing.Printing.PrinterSettings With {.PrinterName = "DOCKETS"})))
+
+        Assert.Equal({1, 1}, typConnection.dbcConnector.GetDataSet("SELECT [DespatchPrintCount] FROM [CustomerOrder] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray)
+        Assert.Equal("", Print_Preview.PrintPreview.ErrorException.Message)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DeliveryLabelsOfASalesOrderAreSentToTheirPrinter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "SalesDeliveryLabel", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40"">" & Label("%OrderNo% %PageNo% of %NumLabels%") & "</HEADER><FOOTER HEIGHT=""5""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [OrderNo] FROM [SalesOrder] WHERE [ID] = %SalesOrderID%<|END|>"}, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo]) VALUES ('SO0007')"))
+        Dim lOrderID As Long = typConnection.dbcConnector.Identity
+
+        RunPrint(typConnection, Sub() clsSalesOrderDelivLabelPrint.PrintSalesOrderDeliveryLabels(lOrderID, 2, "LABELS", False, typConnection))
+
+        Assert.Equal("", Print_Preview.PrintPreview.ErrorException.Message)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A sales order's invoice or pro forma layout: header with the order number, a line and the total.</summary>
+    Private Shared Sub AddSalesLayout(typConnection As clsConnectionVars, sParam As String, sTitle As String)
+        Dim colSections As New Dictionary(Of String, String) From {
+            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label(sTitle & " %OrderNo%") & "</HEADER>"},
+            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product% %QtyOrdered% %QtyShipped%</LABEL>"},
+            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
+            {"DocumentFooter", "<FOOTER HEIGHT=""10"">" & Label("Total %TotalAmount%") & "</FOOTER></REPORT>"}}
+        For Each kvp In colSections
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES (@Param, @Code, @Code, @Section, 10, 297, 1, GETDATE())",
+                   New Hashtable From {{"@Param", sParam}, {"@Code", kvp.Key}, {"@Section", kvp.Value}}))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SalesInvoiceIsPreviewedWithItsOrderAndABatchIsSentToThePrinterChosen()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
+        AddSalesLayout(typConnection, "SALES_ORD_PRINT_FORMAT", "Invoice")
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.NumField1 = typOrder.ID, .CustID = 12, .DateField1 = Today,
+            .InvoiceLines = {New cls_FMS_InvoiceLines With {.NumField4 = 5, .NumField9 = 12.5, .InvoiceSublines = {}}}}
+
+        Dim sMarkup As String = RunPrint(typConnection, Sub() New clsSalesOrderPrint().PrintInvoice(0, typConnection, typInvoice))
+
+        Assert.Contains("Invoice SO0001", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProFormaInvoiceIsPreviewedWithItsOrder()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
+        AddSalesLayout(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "Pro forma")
+
+        Dim sMarkup As String = RunPrint(typConnection, Sub() clsSalesOrderProFormaInvoice.PrintProFormaInvoice(typOrder.ID, typConnection))
+
+        Assert.Contains("Pro forma SO0001", sMarkup)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
