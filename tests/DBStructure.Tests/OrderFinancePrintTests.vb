@@ -92,10 +92,10 @@ Public Class OrderFinancePrintTests
         Next
         AddLayout(typConnection, "CUSTOMER_PICK_SLIP", "Document Header", Label("%DocumentTitle% %OrderNo%"), 20)
 
-        Assert.Null(RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintBatchDespatchDocket(lstOrders, typConnection, New Drawing.Printing.PrinterSettings With {.PrinterName = "DOCKETS"})))
+        Assert.Null(RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintBatchDespatchDocket(lstOrders, typConnection, New Drawing.Printing.PrinterSettings)))
 
         Assert.Equal({1, 1}, typConnection.dbcConnector.GetDataSet("SELECT [DespatchPrintCount] FROM [CustomerOrder] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray)
-        Assert.Equal("", Print_Preview.PrintPreview.ErrorException.Message)
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -108,17 +108,17 @@ Public Class OrderFinancePrintTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo]) VALUES ('SO0007')"))
         Dim lOrderID As Long = typConnection.dbcConnector.Identity
 
-        RunPrint(typConnection, Sub() clsSalesOrderDelivLabelPrint.PrintSalesOrderDeliveryLabels(lOrderID, 2, "LABELS", False, typConnection))
+        RunPrint(typConnection, Sub() clsSalesOrderDelivLabelPrint.PrintSalesOrderDeliveryLabels(lOrderID, 2, "", False, typConnection))
 
-        Assert.Equal("", Print_Preview.PrintPreview.ErrorException.Message)
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
     ''' <summary>A sales order's invoice or pro forma layout: header with the order number, a line and the total.</summary>
-    Private Shared Sub AddSalesLayout(typConnection As clsConnectionVars, sParam As String, sTitle As String)
+    Private Shared Sub AddSalesLayout(typConnection As clsConnectionVars, sParam As String, sTitle As String, sLine As String)
         Dim colSections As New Dictionary(Of String, String) From {
-            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label(sTitle & " %OrderNo%") & "</HEADER>"},
-            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product% %QtyOrdered% %QtyShipped%</LABEL>"},
+            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label(sTitle) & "</HEADER>"},
+            {"LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""100"" HEIGHT=""6"">" & sLine & "</LABEL>"},
             {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
             {"DocumentFooter", "<FOOTER HEIGHT=""10"">" & Label("Total %TotalAmount%") & "</FOOTER></REPORT>"}}
         For Each kvp In colSections
@@ -133,13 +133,16 @@ Public Class OrderFinancePrintTests
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
-        AddSalesLayout(typConnection, "SALES_ORD_PRINT_FORMAT", "Invoice")
-        Dim typInvoice As New cls_FMS_InvoiceHeader With {.NumField1 = typOrder.ID, .CustID = 12, .DateField1 = Today,
-            .InvoiceLines = {New cls_FMS_InvoiceLines With {.NumField4 = 5, .NumField9 = 12.5, .InvoiceSublines = {}}}}
+        AddSalesLayout(typConnection, "SALES_ORD_PRINT_FORMAT", "Invoice %InvoiceNo%", "%Product% %QtyOrd%")
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.NumField1 = typOrder.ID, .CustID = 12, .DateField1 = Today, .InvoiceNo = "INV0042",
+            .InvoiceLines = {New cls_FMS_InvoiceLines With {.TextField1 = "PAINT", .NumField7 = 5, .NumField4 = 5, .NumField9 = 12.5, .InvoiceSublines = {}}}}
 
-        Dim sMarkup As String = RunPrint(typConnection, Sub() New clsSalesOrderPrint().PrintInvoice(0, typConnection, typInvoice))
+        Dim sMarkup As String = RunPrint(typConnection, Sub() Call New clsSalesOrderPrint().PrintInvoice(0, typConnection, typInvoice))
 
-        Assert.Contains("Invoice SO0001", sMarkup)
+        Assert.Contains("Invoice INV0042", sMarkup)
+        Assert.Contains("PAINT 5.00", sMarkup)
+        Assert.Contains("PAINT 5", sMarkup)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -149,11 +152,12 @@ Public Class OrderFinancePrintTests
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
-        AddSalesLayout(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "Pro forma")
+        AddSalesLayout(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "Pro forma %OrderNo%", "%Product% %QtyOrdered%")
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsSalesOrderProFormaInvoice.PrintProFormaInvoice(typOrder.ID, typConnection))
 
-        Assert.Contains("Pro forma SO0001", sMarkup)
+        Assert.Contains("Pro forma SO0001-00", sMarkup)
+        Assert.Contains("WIDGET 5.00", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
