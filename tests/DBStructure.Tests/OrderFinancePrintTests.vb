@@ -134,16 +134,25 @@ Public Class OrderFinancePrintTests
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
         AddSalesLayout(typConnection, "SALES_ORD_PRINT_FORMAT", "Invoice %InvoiceNo%", "%Product% %QtyOrd%")
-        Dim typInvoice As New cls_FMS_InvoiceHeader With {.NumField1 = typOrder.ID, .CustID = 12, .DateField1 = Today, .InvoiceNo = "INV0042",
-            .InvoiceLines = {New cls_FMS_InvoiceLines With {.TextField1 = "PAINT", .NumField7 = 5, .NumField4 = 5, .NumField9 = 12.5, .InvoiceSublines = {}}}}
+        ' The order's invoice (the order in its NumField1) with its one line.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [NumField1], [DateField1]) VALUES ('INV0042', 12, @OrderID, @Date)", New Hashtable From {{"@OrderID", typOrder.ID}, {"@Date", Today}}))
+        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceLines] ([InvoiceHeaderID], [TextField1], [NumField4], [NumField7]) VALUES (@InvoiceID, 'PAINT', 5, 5)", New Hashtable From {{"@InvoiceID", lInvoiceID}}))
 
-        Dim sMarkup As String = RunPrint(typConnection, Sub() Call New clsSalesOrderPrint().PrintInvoice(0, typConnection, typInvoice))
+        Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.SalesOrderInvoice.PrintInvoice(lInvoiceID, typConnection))
 
         Assert.Contains("Invoice INV0042", sMarkup)
         Assert.Contains("PAINT 5.00", sMarkup)
-        Assert.Contains("PAINT 5", sMarkup)
+        Assert.Equal(CInt(YesNoType.Yes), CInt(typConnection.dbcConnector.GetDataSet("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Tables(0).Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' The batch asks for the printer once; with OK its pages go to a printer this machine lacks, and that is logged.
+        Dim lstShown As New List(Of String)
+        RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.SalesOrderInvoice.PrintBatchInvoices(New Dictionary(Of Long, String) From {{lInvoiceID, "INV0042"}}, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection),
+                 lstShown, Windows.Forms.DialogResult.OK)
+        Assert.Equal({"Print"}, lstShown)
+        Assert.Contains("PrintBatchInvoices: System.Drawing.Printing.InvalidPrinterException: No printers are installed.", typConnection.chlHandler.GetMessageHistory())
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
     End Sub
 
     <Fact>
@@ -159,6 +168,35 @@ Public Class OrderFinancePrintTests
         Assert.Contains("Pro forma SO0001-00", sMarkup)
         Assert.Contains("WIDGET 5.00", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseCreditInvoiceIsPreviewedAndMarkedPrintedAndABatchIsSentToThePrinterChosen()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [Reference], [CreditDate]) VALUES ('PC0001', 7, 1, 'Damaged', '2026-09-01')"))
+        Dim lCreditID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsPurchaseCreditLine.InsertPurchaseCreditLine(New cls_PurchaseCreditLine With {.LineNumber = "1", .PurchaseCreditID = lCreditID, .ProductID = lProductID, .ProductUOMID = lUOMID, .QtyCredited = 2, .SOHQtyCredited = 24, .UnitCost = 2.5, .LineExtendedCost = 5, .LineTotal = 5}, typConnection))
+        AddSalesLayout(typConnection, "PURCHASE_CREDIT_INVOICE_PRINT_FORMAT", "Credit %InvoiceNo% of %PurchaseCreditNo%", "%Product%")
+        ' The credit's invoice (the credit in its NumField1) with its one line.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [TextField1], [CustID], [NumField1], [DateField1]) VALUES ('INV0043', 'PC0001', 7, @CreditID, @Date)", New Hashtable From {{"@CreditID", lCreditID}, {"@Date", Today}}))
+        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceLines] ([InvoiceHeaderID], [TextField1], [NumField4]) VALUES (@InvoiceID, 'GLOVES', 2)", New Hashtable From {{"@InvoiceID", lInvoiceID}}))
+
+        Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.PurchaseCreditInvoice.PrintInvoice(lInvoiceID, typConnection))
+
+        Assert.Contains("Credit INV0043 of PC0001", sMarkup)
+        Assert.Contains("GLOVES", sMarkup)
+        Assert.Equal(CInt(YesNoType.Yes), CInt(typConnection.dbcConnector.GetDataSet("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Tables(0).Rows(0)(0)))
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        ' The batch asks for the printer once; with OK its pages go to a printer this machine lacks.
+        Dim lstShown As New List(Of String)
+        RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.PurchaseCreditInvoice.PrintBatchInvoices(New Dictionary(Of Long, String) From {{lInvoiceID, "INV0043"}}, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection),
+                 lstShown, Windows.Forms.DialogResult.OK)
+        Assert.Equal({"Print"}, lstShown)
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
