@@ -200,4 +200,32 @@ Public Class OrderFinancePrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DebtorStatementIsPreviewedAndABatchHandsItsPagesToThePrinterGiven()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim lDebtorIDs(1) As Long
+        For i As Integer = 0 To 1
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES (@No, @Name, 60)", New Hashtable From {{"@No", "D00" & (7 + i)}, {"@Name", "Store " & (7 + i)}}))
+            lDebtorIDs(i) = typConnection.dbcConnector.Identity
+        Next
+        AddSalesLayout(typConnection, "DEBTOR_ACCOUNT_PRINTINGFORMAT", "Statement %DebtorNo% %DebtorName%", "%DocumentNo%")
+
+        Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorAccountPrint.PrintDebtorAccount(lDebtorIDs(0), lPeriodID, typConnection))
+
+        Assert.Contains("Statement D007 Store 7", sMarkup)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        ' The batch hands each job's pages and the printer to its caller.
+        Dim pstPrinter As New Drawing.Printing.PrinterSettings
+        Dim lstJobs As New List(Of clsDebtorAccountPrint.StatementPrintProcessedArg)
+        Dim prtBatch As New clsDebtorAccountPrint(typConnection)
+        AddHandler prtBatch.FinishedGenerate, Sub(sender, e) lstJobs.Add(e)
+        prtBatch.PrintBatchDebtorAccounts(lDebtorIDs, lPeriodID, True, pstPrinter, typConnection)
+        Dim typJob As clsDebtorAccountPrint.StatementPrintProcessedArg = Assert.Single(lstJobs)
+        Assert.Same(pstPrinter, typJob.PrinterSettings)
+        Assert.Equal(2, typJob.Pages.Length)
+        Assert.Contains("Statement D008 Store 8", typJob.Pages(1))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
