@@ -253,4 +253,45 @@ Public Class OrderFinancePrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BankReconciliationIsPreviewedInTheReportOfItsKind()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lRecIDs(1) As Long
+        For i As Integer = 0 To 1
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankReconciliation] ([StatementNo], [ClosingBalance], [GLAccountID]) VALUES (@No, 1250, @GLAccountID)", New Hashtable From {{"@No", "ST000" & (i + 1)}, {"@GLAccountID", i * 5}}))
+            lRecIDs(i) = typConnection.dbcConnector.Identity
+        Next
+        ' A bank's reconciliation and a GL account's each have their own report; only the bank's is kept here.
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "FMS_BankReconciliation", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20"">" & Label("%StatementNo% %ClosingBalance%") & "</HEADER><FOOTER HEIGHT=""5""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [StatementNo], [ClosingBalance] FROM [FMS_BankReconciliation] WHERE [ID] = %BankReconciliationID%<|END|>"}, typConnection))
+        Dim lstShown As New List(Of String)
+
+        For Each lRecID As Long In lRecIDs
+            RunPrint(typConnection, Sub() clsBankReconciliation.PrintBankReconciliation(lRecID, typConnection), lstShown)
+        Next
+
+        ' The bank's is previewed (the preview has no title); the GL account's asks for its own report, which is not there.
+        Assert.Equal({""}, lstShown)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StockLabelIsPreviewedWithItsProductBatchAndQuantity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('PAINT', 'White paint')"))
+        Dim lProductID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [Serial_Batch], [SOHQty]) VALUES (@ProductID, 1, 'L7', 24)", New Hashtable From {{"@ProductID", lProductID}}))
+        Dim lBatchBinID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "prod_receiptlabels_alt", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40"">" & Label("%ProductCode% %ProductDesc% %Batch% %Quantity%") & "</HEADER><FOOTER HEIGHT=""5""/></REPORT>"}, typConnection))
+
+        Dim sMarkup As String = RunPrint(typConnection, Sub() clsPOReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection))
+
+        Assert.Contains("PAINT White paint L7 24", sMarkup)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
