@@ -294,4 +294,26 @@ Public Class OrderFinancePrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A customer order bulk slip with one order CO1; returns the slip's ID.</summary>
+    Private Shared Function AddBulkSlipWithAnOrder(typConnection As clsConnectionVars) As Long
+        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
+        Dim lEnteredID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}
+        Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [WarehouseID], [PrincipalID], [BulkPickSlipID], [OperationalStatusID]) VALUES ('CO1', '00', 4, 0, @SlipID, @StatusID)",
+                                                       New Hashtable From {{"@SlipID", typSlip.ID}, {"@StatusID", lEnteredID}}))
+        Return typSlip.ID
+    End Function
+
+    <Fact>
+    Public Sub BulkPickSlipIsSentToItsSystemPrinter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lSlipID As Long = AddBulkSlipWithAnOrder(typConnection)
+
+        RunPrint(typConnection, Sub() clsCustOrderBulkPickSlip.PrintBulkPickSlipToPrinter(typConnection, lSlipID, EnumPrintRequestDocumentType.CustOrderBulkPickSlip))
+
+        ' The slip's pages are built and go to the printer named for the document type (none here: the default), which this machine lacks.
+        Assert.Equal({"PrintDocument: No printers are installed."}, typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(sLine) sLine.Substring(20)))
+    End Sub
+
 End Class
