@@ -50,9 +50,8 @@ Public Class OrderFinancePrintTests
         Return "<LABEL X=""5"" Y=""1"" WIDTH=""150"" HEIGHT=""6"">" & sText & "</LABEL>"
     End Function
 
-    <Fact>
-    Public Sub PickSlipIsPreviewedWithItsOrderAndCountedAndABatchIsAskedForItsPrinter()
-        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+    ''' <summary>Two customer orders entered, CO000001 and CO000002, each of 5 cartons; returns their IDs.</summary>
+    Private Shared Function AddTwoCustomerOrders(typConnection As clsConnectionVars) As List(Of Long)
         CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
         Dim lStatusID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
@@ -60,9 +59,16 @@ Public Class OrderFinancePrintTests
         Dim lstOrders As New List(Of Long)
         For i As Integer = 1 To 2
             Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(lStatusID, lCartonID)
-            clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection)
+            Assert.Equal("CO00000" & i, clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
             lstOrders.Add(typOrder.ID)
         Next
+        Return lstOrders
+    End Function
+
+    <Fact>
+    Public Sub PickSlipIsPreviewedWithItsOrderAndCountedAndABatchIsAskedForItsPrinter()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        Dim lstOrders As List(Of Long) = AddTwoCustomerOrders(typConnection)
         AddLayout(typConnection, "CUSTOMER_PICK_SLIP", "Document Header", Label("%DocumentTitle% %OrderNo% %CustRef% printed %PrintCount%"), 20)
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintCustomerOrderPickSlip(lstOrders(0), typConnection))
@@ -80,16 +86,7 @@ Public Class OrderFinancePrintTests
     <Fact>
     Public Sub DespatchDocketsOfABatchAreCountedWhenThePrinterIsMissing()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
-        CustomerOrderTests.AddOrderNumbering(typConnection)
-        CustomerOrderTests.AddStockRow(typConnection)
-        Dim lStatusID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
-        Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
-        Dim lstOrders As New List(Of Long)
-        For i As Integer = 1 To 2
-            Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(lStatusID, lCartonID)
-            clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection)
-            lstOrders.Add(typOrder.ID)
-        Next
+        Dim lstOrders As List(Of Long) = AddTwoCustomerOrders(typConnection)
         AddLayout(typConnection, "CUSTOMER_PICK_SLIP", "Document Header", Label("%DocumentTitle% %OrderNo%"), 20)
 
         Assert.Null(RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintBatchDespatchDocket(lstOrders, typConnection, New Drawing.Printing.PrinterSettings)))
@@ -100,7 +97,7 @@ Public Class OrderFinancePrintTests
     End Sub
 
     <Fact>
-    Public Sub DeliveryLabelsOfASalesOrderAreSentToTheirPrinter()
+    Public Sub DeliveryLabelsOfASalesOrderAreSentToTheDefaultPrinter()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "SalesDeliveryLabel", .LastUpdated = Now,
             .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40"">" & Label("%OrderNo% %PageNo% of %NumLabels%") & "</HEADER><FOOTER HEIGHT=""5""/></REPORT>",
@@ -114,8 +111,8 @@ Public Class OrderFinancePrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>A sales order's invoice or pro forma layout: header with the order number, a line and the total.</summary>
-    Private Shared Sub AddSalesLayout(typConnection As clsConnectionVars, sParam As String, sTitle As String, sLine As String)
+    ''' <summary>A layout of the four sections DocumentHeader (sTitle), LineDetail (sLine), PageFooter and DocumentFooter (the total).</summary>
+    Private Shared Sub AddSectionLayout(typConnection As clsConnectionVars, sParam As String, sTitle As String, sLine As String)
         Dim colSections As New Dictionary(Of String, String) From {
             {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label(sTitle) & "</HEADER>"},
             {"LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""100"" HEIGHT=""6"">" & sLine & "</LABEL>"},
@@ -133,7 +130,7 @@ Public Class OrderFinancePrintTests
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
-        AddSalesLayout(typConnection, "SALES_ORD_PRINT_FORMAT", "Invoice %InvoiceNo%", "%Product% %QtyOrd%")
+        AddSectionLayout(typConnection, "SALES_ORD_PRINT_FORMAT", "Invoice %InvoiceNo%", "%Product% %QtyOrd%")
         ' The order's invoice (the order in its NumField1) with its one line.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [NumField1], [DateField1]) VALUES ('INV0042', 12, @OrderID, @Date)", New Hashtable From {{"@OrderID", typOrder.ID}, {"@Date", Today}}))
         Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
@@ -161,7 +158,7 @@ Public Class OrderFinancePrintTests
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
-        AddSalesLayout(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "Pro forma %OrderNo%", "%Product% %QtyOrdered%")
+        AddSectionLayout(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "Pro forma %OrderNo%", "%Product% %QtyOrdered%")
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsSalesOrderProFormaInvoice.PrintProFormaInvoice(typOrder.ID, typConnection))
 
@@ -179,7 +176,7 @@ Public Class OrderFinancePrintTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [Reference], [CreditDate]) VALUES ('PC0001', 7, 1, 'Damaged', '2026-09-01')"))
         Dim lCreditID As Long = typConnection.dbcConnector.Identity
         Assert.True(clsPurchaseCreditLine.InsertPurchaseCreditLine(New cls_PurchaseCreditLine With {.LineNumber = "1", .PurchaseCreditID = lCreditID, .ProductID = lProductID, .ProductUOMID = lUOMID, .QtyCredited = 2, .SOHQtyCredited = 24, .UnitCost = 2.5, .LineExtendedCost = 5, .LineTotal = 5}, typConnection))
-        AddSalesLayout(typConnection, "PURCHASE_CREDIT_INVOICE_PRINT_FORMAT", "Credit %InvoiceNo% of %PurchaseCreditNo%", "%Product%")
+        AddSectionLayout(typConnection, "PURCHASE_CREDIT_INVOICE_PRINT_FORMAT", "Credit %InvoiceNo% of %PurchaseCreditNo%", "%Product%")
         ' The credit's invoice (the credit in its NumField1) with its one line.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [TextField1], [CustID], [NumField1], [DateField1]) VALUES ('INV0043', 'PC0001', 7, @CreditID, @Date)", New Hashtable From {{"@CreditID", lCreditID}, {"@Date", Today}}))
         Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
@@ -209,7 +206,7 @@ Public Class OrderFinancePrintTests
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES (@No, @Name, 60)", New Hashtable From {{"@No", "D00" & (7 + i)}, {"@Name", "Store " & (7 + i)}}))
             lDebtorIDs(i) = typConnection.dbcConnector.Identity
         Next
-        AddSalesLayout(typConnection, "DEBTOR_ACCOUNT_PRINTINGFORMAT", "Statement %DebtorNo% %DebtorName%", "%DocumentNo%")
+        AddSectionLayout(typConnection, "DEBTOR_ACCOUNT_PRINTINGFORMAT", "Statement %DebtorNo% %DebtorName%", "%DocumentNo%")
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorAccountPrint.PrintDebtorAccount(lDebtorIDs(0), lPeriodID, typConnection))
 
@@ -309,6 +306,7 @@ Public Class OrderFinancePrintTests
     Public Sub BulkPickSlipIsSentToItsSystemPrinter()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lSlipID As Long = AddBulkSlipWithAnOrder(typConnection)
+        AddLayout(typConnection, "BULK_PICKSLIP_PRINTING_FORMAT", "Document Header", Label("Bulk %SlipNumber%"), 20)
 
         RunPrint(typConnection, Sub() clsCustOrderBulkPickSlip.PrintBulkPickSlipToPrinter(typConnection, lSlipID, EnumPrintRequestDocumentType.CustOrderBulkPickSlip))
 
