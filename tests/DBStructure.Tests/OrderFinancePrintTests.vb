@@ -314,4 +314,29 @@ Public Class OrderFinancePrintTests
         Assert.Equal({"PrintDocument: No printers are installed."}, typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(sLine) sLine.Substring(20)))
     End Sub
 
+    <Fact>
+    Public Sub ManualInvoiceIsPreviewedAndMarkedPrintedAndABatchIsSentToThePrinterChosen()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
+        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20"">" & Label("Invoice %InvoiceNo%") & "</HEADER><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
+        Dim lstShown As New List(Of String)
+
+        RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection), lstShown)
+
+        ' The preview (it has no title) came, and the invoice is marked printed.
+        Assert.Equal({""}, lstShown)
+        Assert.Equal(CInt(YesNoType.Yes), CInt(typConnection.dbcConnector.GetDataSet("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Tables(0).Rows(0)(0)))
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        ' The batch asks for the printer once; with OK the invoice goes to a printer this machine lacks.
+        lstShown.Clear()
+        RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintBatchInvoices(New Dictionary(Of Long, String) From {{lInvoiceID, "INV0001"}}, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection),
+                 lstShown, Windows.Forms.DialogResult.OK)
+        Assert.Equal({"Print"}, lstShown)
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
