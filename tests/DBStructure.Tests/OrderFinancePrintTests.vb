@@ -3,6 +3,12 @@ Imports DBConnector
 ''' <summary>Print jobs of orders and finance: previews read through their page markup, print dialogs closed and printers
 ''' that this machine lacks, on the stand-in database.</summary>
 Public Class OrderFinancePrintTests
+    Implements IDisposable
+
+    ''' <summary>A printer failure a test leaves in the shared ErrorException would be reported by the next job that prints.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Print_Preview.PrintPreview.ErrorException = Nothing
+    End Sub
 
     ''' <summary>
     ''' Runs actPrint as a super user, who sees each page's markup before the preview: returns that markup (Nothing when no
