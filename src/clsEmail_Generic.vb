@@ -110,10 +110,10 @@ Public Class clsEmail_Generic
     Try
       Dim sReportName As String = ""
       Dim msAttachment As New IO.MemoryStream
-      If clsParamVar.GetFlag(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.ID, typEmailLogLines._HeaderEmailAndExportType, ReturnTypes.TEXTFIELD5, False) = True Then
-        Dim nReportItemID As Long = clsParamVar.GetNumericValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.ID, CStr(typEmailLogLines._HeaderEmailAndExportType), ReturnTypes.TEXTFIELD6, False, False)
-        Dim eICSFormsReportItem As enumICSFormsReportItem = clsParamVar.GetEnum(typConnection, "ICS_FORMS_REPORT_ITEM", nReportItemID, ReturnTypes.ID, False)
-        Dim sCriteriaField As String = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.ID, typEmailLogLines._HeaderEmailAndExportType, ReturnTypes.TEXTFIELD2, False, False)
+      If clsParamVar.GetFlag(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.NumField1, typEmailLogLines._HeaderEmailAndExportType, ReturnTypes.TEXTFIELD5, False) = True Then
+        Dim nReportItemID As Long = clsParamVar.GetNumericValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.NumField1, CStr(typEmailLogLines._HeaderEmailAndExportType), ReturnTypes.TEXTFIELD6, False, False)
+        Dim eICSFormsReportItem As enumICSFormsReportItem = clsParamVar.GetEnum(typConnection, "ICS_FORMS_REPORT_ITEM", nReportItemID, ReturnTypes.NumField1, False)
+        Dim sCriteriaField As String = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.NumField1, typEmailLogLines._HeaderEmailAndExportType, ReturnTypes.TEXTFIELD2, False, False)
         If eICSFormsReportItem <> 0 Then
           If sCriteriaField.Trim = "" Then
             sCriteriaField = "ID" 'DEFAULT TO ID
@@ -121,7 +121,7 @@ Public Class clsEmail_Generic
           sReportName = typEmailLogLines.TextField3
           ' Name priority is the merged file name first, then the export parameter's base name.
           If sReportName = "" Then
-            sReportName = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.ID, typEmailLogLines._HeaderEmailAndExportType, ReturnTypes.TEXTFIELD1, False, False)
+            sReportName = clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ReturnTypes.NumField1, typEmailLogLines._HeaderEmailAndExportType, ReturnTypes.TEXTFIELD1, False, False)
             sReportName += ".pdf"
           End If
           ' This check ignores case, so a name that already ends in .PDF gets no second suffix.
