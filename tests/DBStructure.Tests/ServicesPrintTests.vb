@@ -68,7 +68,7 @@ Partial Public Class ServicesPrintTests
         Dim lDebtorID As Long = dbc.Identity
         Dim lReceipts As New List(Of Long)
         For Each oReceipt In {New With {.No = "RC1", .Method = lCheque, .Amount = 120D, .Cheque = "000451"}, New With {.No = "RC2", .Method = lCash, .Amount = 30D, .Cheque = ""}}
-            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [CustomerID], [PaymentMethodID], [TotalAmount], [DDChequeReferenceNo], [DDPayeeName], [DDChequeBank]) VALUES (@No, @DebtorID, @Method, @Amount, @Cheque, 'J Smith', 'Westpac')",
+            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [PaymentMethodID], [TotalAmount], [DDChequeReferenceNo], [DDPayeeName], [DDChequeBank]) VALUES (@No, '', '', '2026-03-15', @DebtorID, @Method, @Amount, @Cheque, 'J Smith', 'Westpac')",
                                     New Hashtable From {{"@No", oReceipt.No}, {"@DebtorID", lDebtorID}, {"@Method", oReceipt.Method}, {"@Amount", oReceipt.Amount}, {"@Cheque", oReceipt.Cheque}}))
             lReceipts.Add(dbc.Identity)
         Next
@@ -92,7 +92,11 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("DEP0001", CStr(Assert.Single(dtbDeposit.Rows)("DepositNo")))
         Assert.Equal(2, CInt(dbc.GetDataTable("SELECT COUNT(*) FROM [FMS_CashReceiptsHeader] WHERE [BankDepositID] = " & CLng(dtbDeposit.Rows(0)("ID"))).Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.Equal("clsBankDepositPrint_1" & vbCrLf & "clsBankDepositPrint_2: DEP0001", typConnection.chlHandler.GetMessageHistory().Trim())
+        ' Only the question and the deposit's number were put to the user.
+        Dim sMessages() As String = typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sMessages.Length)
+        Assert.EndsWith(" clsBankDepositPrint_1", sMessages(0))
+        Assert.EndsWith(" clsBankDepositPrint_2: DEP0001", sMessages(1))
     End Sub
 
     ''' <summary>The manual invoice layout and one invoice of it; returns the invoice's ID.</summary>
@@ -190,6 +194,60 @@ Partial Public Class ServicesPrintTests
         Assert.Contains(">Sheet P-7<", sPage)
         Assert.Contains("Y=""32"" WIDTH=""150"" HEIGHT=""6"">WIDGET LOT9 " & typConnection.mlpProcessor.FormatNumber(24.0, "Decimal") & "<", sPage)
         Assert.Contains(">1/1<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>An entered purchase credit of one product line (2 credited, 2 despatched); returns its ID.</summary>
+    Private Shared Function AddPurchaseCredit(typConnection As clsConnectionVars) As Long
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [LongDescription]) VALUES ('PALLET', 'Pallet', 'Wooden pallet')"))
+        Dim lProductID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [Reference], [WarehouseID], [PrincipalID], [StatusID], [SubTotal], [TotalAmount]) VALUES ('PC0001', 'Damaged', 1, -1, @StatusID, 20, 22)",
+                                New Hashtable From {{"@StatusID", clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Entered, typConnection)}}))
+        Dim lCreditID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCreditLine] ([LineNumber], [PurchaseCreditID], [ProductID], [QtyCredited], [QtyDespatched], [UnitCost], [LineExtendedCost], [Tax], [LineTotal], [ProductDesc]) VALUES ('1', @CreditID, @ProductID, 2, 2, 10, 20, 2, 22, 'Wooden pallet')",
+                                New Hashtable From {{"@CreditID", lCreditID}, {"@ProductID", lProductID}}))
+        Return lCreditID
+    End Function
+
+    <Fact>
+    Public Sub APurchaseCreditRequestListsItsLinesAndTheEnteredCreditBecomesRequested()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lCreditID As Long = AddPurchaseCredit(typConnection)
+        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Credit %CreditNo% %Reference%%RePrint%</LABEL>", 30, 297)
+        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%LineNo% %ProductCode% %QtyCredited% %LineTotal%</LABEL>", 8)
+        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">Total %TotalAmount% %PageNo%/%NumPages%</LABEL></REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditRequest.PrintPurchaseCredit(lCreditID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Credit PC0001 Damaged<", sPage)
+        Assert.Contains(">1 PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & " " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & "<", sPage)
+        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & " 1/1<", sPage)
+        Dim rowCredit As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [RequestPrinted], [StatusID] FROM [PurchaseCredit]").Rows(0)
+        Assert.Equal(1, CInt(rowCredit("RequestPrinted")))
+        Assert.Equal(clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Requested, typConnection), CLng(rowCredit("StatusID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseCreditPickingSlipListsItsLinesAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lCreditID As Long = AddPurchaseCredit(typConnection)
+        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Slip %CreditNo% %Reference%%Reprint%</LABEL>", 30, 297)
+        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "LINE_DETAILS_PS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""%LineHeight%"">%LineNo% %ProductCode% %QtyDespatched%</LABEL>", 8)
+        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditPickSlip.PrintPurchaseCreditPickSlip(lCreditID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Slip PC0001 Damaged<", sPage)
+        Assert.Contains(">1 PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & "<", sPage)
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [PickingSlipPrinted] FROM [PurchaseCredit]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
