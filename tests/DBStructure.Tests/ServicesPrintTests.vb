@@ -251,4 +251,70 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>
+    ''' The consignment quote (through the forms printing's legacy path): its lines fill the numbered slots with a unit price
+    ''' of line total over items (the total itself when there are no items), unused slots are cleared, and its extra charges,
+    ''' weight total and company details come from their own tables of the ConsignmentQuote layout.
+    ''' </summary>
+    <Fact>
+    Public Sub AConsignmentQuoteFillsItsLineSlotsWithUnitPricesAndClearsTheRest()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN100', 'Q-7', '2026-08-03')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Reference], [Description], [Items], [Weight], [LineTotal]) VALUES (@ID, 'R1', 'Cartons', 3, 40, 100), (@ID, 'R2', 'Crate', 0, 60, 40)", New Hashtable From {{"@ID", lConsignmentID}}))
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "ConsignmentQuote", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%Consignment_Number% %Consignment_Reference% %CompanyInfo.ABN%</LABEL>" &
+                      "<LABEL X=""10"" Y=""15"" WIDTH=""150"" HEIGHT=""6"">%Reference1% %Description1% %Consignment.Price1% %Consignment.LineTotal1%</LABEL>" &
+                      "<LABEL X=""10"" Y=""25"" WIDTH=""150"" HEIGHT=""6"">%Reference2% %Consignment.Price2%</LABEL><LABEL X=""10"" Y=""35"" WIDTH=""150"" HEIGHT=""6"">[%Reference3%%Reference12%]</LABEL>" &
+                      "<LABEL X=""10"" Y=""45"" WIDTH=""150"" HEIGHT=""6"">%ExtraCharges.Description1% %ExtraCharges.Total1%[%ExtraCharges.Description2%] %LinesTotal.TotalWeight% %PageNo%</LABEL></REPORT>",
+            .SQL_Statement = "<|START|=Consignment>SELECT C.[Consignment_Number], C.[Consignment_Date], C.[Consignment_Reference], '' AS [HeaderChargeTo], '' AS [Instructions], '' AS [HeaderSender], '' AS [HeaderReceiver], '' AS [SalesmanName], 0 AS [Subtotal], 0 AS [ExtraCharges], 0 AS [Tax], 0 AS [Total], " &
+                             "L.[Reference], L.[Items], L.[Pallets], '' AS [CommodityCode], L.[Description], L.[Weight], 0 AS [Height], 0 AS [Width], 0 AS [Length], L.[Cubic], L.[LineTotal] FROM [TMS_Consignment] C INNER JOIN [TMS_ConsignmentLine] L ON L.[ConsignmentID] = C.[ID] WHERE C.[ID] = %cnquoteid% ORDER BY L.[ID]<|END|>" &
+                             "<|START|=CompanyInfo>SELECT 'Acme' AS [CompanyInformation], '12 345 678 901' AS [Company_ABN]<|END|>" &
+                             "<|START|=LinesTotal>SELECT SUM([Weight]) AS [TotalWeight], SUM([Cubic]) AS [TotalCubic] FROM [TMS_ConsignmentLine] WHERE [ConsignmentID] = %cnquoteid%<|END|>" &
+                             "<|START|=ExtraCharges>SELECT 'Tailgate' AS [Description], 15 AS [Total]<|END|>"}, typConnection))
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsCNQuotePrinting.PrintQuote(lConsignmentID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)(0)
+        Assert.Contains(">CN100 Q-7 12 345 678 901<", sPage)
+        Assert.Contains(">R1 Cartons " & typConnection.mlpProcessor.FormatNumber(33.33, "Currency") & " " & typConnection.mlpProcessor.FormatNumber(100.0, "Currency") & "<", sPage)
+        Assert.Contains(">R2 " & typConnection.mlpProcessor.FormatNumber(40.0, "Currency") & "<", sPage)
+        Assert.Contains(">[]<", sPage)
+        Assert.Contains(">Tailgate " & typConnection.mlpProcessor.FormatNumber(15.0, "Currency") & "[] " & typConnection.mlpProcessor.FormatNumber(100.0, "Decimal") & " 1 / 1<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseOrderIsPreviewedWithItsLinesAndMarkedPrinted()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_ORDER", "PurchaseOrder", "OrderNo", "PO")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
+        Dim lProductID As Long = dbc.Identity
+        Dim lUOMID As Long = TestDatabase.AddParam(typConnection, "UOM", "CTN", 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 12)", New Hashtable From {{"@ProductID", lProductID}, {"@UOMID", lUOMID}}))
+        Dim typOrder As New cls_PurchaseOrder With {.SupplierID = 7, .SupplierName = "Acme Supplies", .WarehouseID = 1, .OrderDate = #2026-04-01#, .Reference = "Q-1",
+                                                    .OrderTypeID = TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_TYPE", "STD", 0), .EnteredByID = 1,
+                                                    .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
+        typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
+        Dim sOrderNo As String = clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection)
+        Assert.StartsWith("PO0001", sOrderNo)
+        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Order %OrderNo% by %EnteredByName%</LABEL>", 20, 100)
+        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL>", 8)
+        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseOrder.PrintPurchaseOrder(typOrder.ID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Order " & sOrderNo & " by Anna Lee<", sPage)
+        Assert.Contains(">WIDGET " & typConnection.mlpProcessor.FormatNumber(3.0, "Decimal") & "<", sPage)
+        Assert.Equal(1, CInt(dbc.GetDataTable("SELECT [PrintedFlag] FROM [PurchaseOrder]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
