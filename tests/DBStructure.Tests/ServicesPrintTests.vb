@@ -317,4 +317,50 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>
+    ''' The withholding tax certificate: a page a copy name; lines of a tax of a numbered type are summed into one row at that
+    ''' type's place, a tax of no type gets its own row (with its description) at the "other" line's place; a company payee's
+    ''' tax ID fills the company boxes and leaves the personal ones blank.
+    ''' </summary>
+    <Fact>
+    Public Sub AWithholdingTaxCertificatePrintsACopyAPageWithItsTaxesSummedByLineType()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lLine1 As Long = AddParamRow(typConnection, "WTAX_TYPE", "L1", eWTTaxType.Line1, 80)
+        AddParamRow(typConnection, "WTAX_TYPE", "L6", 15, 120)
+        Dim lSalary As Long = AddParamRow(typConnection, "WTAX", "SAL", 0, lLine1)
+        Dim lRent As Long = AddParamRow(typConnection, "WTAX", "RENT", 0, 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('WTAX_COPYNAMES', 'O', 'Original'), ('WTAX_COPYNAMES', 'C', 'Copy')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">%FormNo% %WrName% %WrTaxID1%%WrTaxID13% %WdName% [%WdPerID1%] %WdTaxID1%%WdTaxID13% %CopyType%</LABEL>", 40, 297)
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">[%TaxDesc%] %PaymentAmt% %TaxAmt%</LABEL>", 8)
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalTax%</LABEL></REPORT>", 20)
+        Dim typForm As New cls_WTFormPrintDetail With {.FormNo = "WT-9", .WithholderName = "Acme", .WithholderTaxID = "1-2345-67890-12-3", .WithholderAddress = New cls_Address,
+            .WithheldName = "Lessor Co", .WithheldType = eWTWithheldType.Other_than_Individual, .WithheldTaxID = "0-1055-12345-67-8", .WithheldAddress = New cls_Address,
+            .DatePaid = #3/31/2026#, .TotalTaxAmt = 1, .WTLines = New List(Of cls_FMS_WithholdingTax) From {
+                New cls_FMS_WithholdingTax With {.TaxID = lSalary, .PaymentAmount = 100, .WTAmount = 5}, New cls_FMS_WithholdingTax With {.TaxID = lSalary, .PaymentAmount = 50, .WTAmount = 2.5},
+                New cls_FMS_WithholdingTax With {.TaxID = lRent, .PaymentAmount = 20, .WTAmount = 1}}}
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintWTForm.PrintWTForm(typForm, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sPages.Length)
+        ' The copy names in their parameter order (by description).
+        Assert.Contains(">WT-9 Acme 13 Lessor Co [ ] 08 Copy<", sPages(0))
+        Assert.Contains(" Original<", sPages(1))
+        Dim Money As Func(Of Double, String) = Function(d) typConnection.mlpProcessor.FormatNumber(d, "Currency")
+        Assert.Contains("Y=""80"" WIDTH=""150"" HEIGHT=""6"">[] " & Money(150) & " " & Money(7.5) & "<", sPages(0))
+        Assert.Contains("Y=""120"" WIDTH=""150"" HEIGHT=""6"">[RENT] " & Money(20) & " " & Money(1) & "<", sPages(0))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Adds a Param row with NumField1 and NumField2 and returns its ID.</summary>
+    Private Shared Function AddParamRow(typConnection As clsConnectionVars, sParam As String, sCode As String, dNum1 As Decimal, dNum2 As Decimal) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2]) VALUES (@Param, @Code, @Code, @Num1, @Num2)",
+                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num1", dNum1}, {"@Num2", dNum2}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
 End Class
