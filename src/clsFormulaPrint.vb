@@ -522,7 +522,7 @@ Public Class clsFormulaPrint
 			stbContents.Replace("%FML_Percent%", typConnection.mlpProcessor.FormatNumber(Convert.ToDouble(_dceFormulaPercentage), "Round_4"))
 
 			stbContents.Replace("%StorageQty%", HtmlEncode(typConnection.mlpProcessor.FormatNumber(Convert.ToDouble(decStorageWholeQty), "Integer")))
-			stbContents.Replace("%STORAGE_UOM%", HtmlEncode(clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ReturnTypes.Code, dvrPart("Storage_UOMID"), ReturnTypes.ID, False, False)))
+			stbContents.Replace("%STORAGE_UOM%", HtmlEncode(clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ReturnTypes.ID, dvrPart("Storage_UOMID"), ReturnTypes.Code, False, False)))
 
 			stbContents.Replace("%SOHExtraQty%", HtmlEncode(typConnection.mlpProcessor.FormatNumber(Convert.ToDouble(decStorageExtraQty), "Round_3")))
 			stbContents.Replace("%StorageConversionQty%", HtmlEncode(typConnection.mlpProcessor.FormatNumber(dvrPart("StorageConversionQty"), "Decimal")))
