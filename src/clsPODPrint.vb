@@ -525,7 +525,7 @@ Public Class clsPODPrint
 
             ' If a tag is missing, the start or length is out of range and Substring throws;
             ' the handler reports it, the result stays empty and the height unchanged.
-            iLength = iEnd - iStart + 1
+            iLength = iEnd - iStart
 
             'Grab the section from the file
             fncGetXMLSection = sInXML.Substring(iStart, iLength)
