@@ -45,6 +45,7 @@ Partial Public Class ServicesPrintTests
         Finally
             RemoveHandler Windows.Forms.Application.Idle, hdlIdle
         End Try
+        IO.File.WriteAllText("/tmp/sp/dbg-" & Guid.NewGuid().ToString("N") & ".txt", String.Join(vbLf & "=====" & vbLf, lstMarkup))
         iPreviews = iShown
         Return lstMarkup
     End Function
@@ -362,5 +363,66 @@ Partial Public Class ServicesPrintTests
                                                        New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num1", dNum1}, {"@Num2", dNum2}}))
         Return typConnection.dbcConnector.Identity
     End Function
+
+    ''' <summary>The formula printout for a quantity: its lines under their mix, scaled from the formula's base quantity.</summary>
+    <Fact>
+    Public Sub AFormulaPrintsItsLinesUnderTheirMixScaledToTheQuantityAsked()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
+        Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 0)
+        Dim lPaintKG As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [ProdAltUOM] WHERE [ProductID] = " & lPaint).Rows(0)(0))
+        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%FormulaCode% %ProductCode% %Quantity%</LABEL>", 30)
+        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "MixLabel", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">Mix %MixName%</LABEL>", 8)
+        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "ProductLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Product% %Quantity%</LABEL>", 8)
+        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsFormulaPrint.PrintFormula(New cls_FormulaPrintCriteria With {.ProductID = lPaint, .FormulaID = typFormula.ID, .Quantity = 200, .UOMID = lPaintKG}, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">PAINT PAINT " & typConnection.mlpProcessor.FormatNumber(200.0, "Decimal") & "<", sPage)
+        Assert.Contains(">Mix Mix<", sPage)
+        Assert.Contains(">RESIN " & typConnection.mlpProcessor.FormatNumber(120.0, "Round_3") & "<", sPage)
+        Assert.Contains(">SOLVENT " & typConnection.mlpProcessor.FormatNumber(80.0, "Round_3") & "<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>
+    ''' A proof of delivery: its consignments under the driver and receiver, each with its pallets (commodity flagged as
+    ''' pallet) and cartons counted, laid out from the sections of the TMS_POD layout.
+    ''' </summary>
+    <Fact>
+    Public Sub AProofOfDeliveryListsItsConsignmentsWithTheirPalletsAndCartons()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([Name], [FirstName], [Surname]) VALUES ('Bob Ray', 'Bob', 'Ray')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_POD] ([DriverID], [ReceivedBy], [DateSigned]) VALUES (@DriverID, 'J Citizen', '2026-08-03T14:30:00')", New Hashtable From {{"@DriverID", dbc.Identity}}))
+        Dim lPODID As Long = dbc.Identity
+        Dim lPallet As Long = AddParamRow(typConnection, "COMMODITY", "PLT", 0, 0), lCarton As Long = AddParamRow(typConnection, "COMMODITY", "CTN", 0, 0)
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [FlagField1] = CASE WHEN [ID] = @Pallet THEN 1 ELSE 0 END WHERE [Param] = 'COMMODITY'", New Hashtable From {{"@Pallet", lPallet}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES ('CN100', 'REF-100', '', '', '', '', '', @PODID)", New Hashtable From {{"@PODID", lPODID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @Pallet, 2), (@ID, @Carton, 5), (@ID, @Carton, 3)",
+                                New Hashtable From {{"@ID", dbc.Identity}, {"@Pallet", lPallet}, {"@Carton", lCarton}}))
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_POD", .LastUpdated = Now, .SQL_Statement = "",
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%DeliveredBy% %ReceivedBy% %PageNo%/%NumPages%</LABEL></HEADER>" &
+                      "<CONS_HEAD HEIGHT=""8""><LABEL X=""10"" Y=""0"" WIDTH=""150"" HEIGHT=""6"">Consignment %Consignment_Reference%</LABEL></CONS_HEAD>" &
+                      "<CONS_LINE HEIGHT=""8""><LABEL X=""10"" Y=""0"" WIDTH=""150"" HEIGHT=""6"">%Number% %Item%</LABEL></CONS_LINE><SPACE_1LINE HEIGHT=""4""></SPACE_1LINE>" &
+                      "<FOOTER HEIGHT=""20""></FOOTER></REPORT>"}, typConnection))
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() bPrinted = clsPODPrint.PrintPOD(lPODID, 0, typConnection), iPreviews)
+
+        IO.File.WriteAllText("/tmp/sp/pod.txt", typConnection.chlHandler.GetMessageHistory())
+        Assert.True(bPrinted)
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Bob Ray J Citizen 1/1<", sPage)
+        Assert.Contains(">Consignment REF-100<", sPage)
+        Assert.Contains(">2 PALLET<", sPage)
+        Assert.Contains(">8 CARTON<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 
 End Class

@@ -1,0 +1,131 @@
+Imports DBConnector
+
+''' <summary>
+''' The preview calls of the printouts whose PDF calls PrintJobsTests already runs: each job's own preview path, with the
+''' page markup a super user sees first.
+''' </summary>
+Partial Public Class ServicesPrintTests
+
+    <Fact>
+    Public Sub ACashReceiptIsPreviewedWithItsDebtorAndLines()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lInvoiceDocTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lPaymentTypeID As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "EFT", ePaymentType.EFT_Manual)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES ('INV0001', '2026-03-10', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))
+        Dim lInvoiceID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [PaymentMethodID], [TotalAmount]) VALUES ('RC0001', '', '', '2026-03-15', @DebtorID, @PaymentTypeID, 1)",
+                                New Hashtable From {{"@DebtorID", lDebtorID}, {"@PaymentTypeID", lPaymentTypeID}}))
+        Dim lReceiptID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocTypeID, @InvoiceID, 1)",
+                                New Hashtable From {{"@ReceiptID", lReceiptID}, {"@DocTypeID", lInvoiceDocTypeID}, {"@InvoiceID", lInvoiceID}}))
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% %DebtorName% %PaymentMethod%</LABEL>", 20, 100)
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo%</LABEL>", 8)
+        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintCashReceipt.PrintCashReceipt(lReceiptID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Receipt RC0001 Acme Stores EFT<", sPage)
+        Assert.Contains(">INV0001<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APromptPaymentIsPreviewedWithItsInvoiceLines()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [Amount], [PaymentRef], [PaymentDate], [DateEntered], [Notes], [DDEFT_BankAccountName], [DDEFTBSB], [DDEFTAccountNo], [DDEFTLodgementReference], [TaxID], [CompBranch]) VALUES ('PP0001', 'Quick Plumbing', 1, '000100', '2026-03-12', '2026-03-12', '', '', '', '', '', '', '')"))
+        Dim lPaymentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPaymentLine] ([PromptPaymentID], [Reference], [Description], [Amount], [GSTAmount], [InvoiceDate]) VALUES (@ID, 'INV 55', 'Washer', 1, 0, '2026-03-10')", New Hashtable From {{"@ID", lPaymentID}}))
+        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Payment %PromptPaymentNo% %PayeeName%</LABEL>", 20, 100)
+        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "InvoiceLineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Reference% %Description%</LABEL>", 8)
+        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPromptPayment.PrintPromptPayment(lPaymentID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Payment PP0001 Quick Plumbing<", sPage)
+        Assert.Contains(">INV 55 Washer<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ASalesQuoteIsPreviewedWithItsLines()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D012', 'Harbour Traders')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
+        Dim lProductID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [Description], [ConversionQty]) VALUES (@ProductID, 'Carton', 12)", New Hashtable From {{"@ProductID", lProductID}}))
+        Dim typQuote As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = lDebtorID, .CustomerReference = "RFQ-12", .WarehouseID = 4,
+                                                 .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}, .SalesOrderExtraCharges = {}}
+        typQuote.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = dbc.Identity, .UnitPrice = 2.5, .LineExtension = 12.5}}
+        Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
+        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %QuoteNo% %CustName%</LABEL>", 20, 100)
+        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Product% %QtyOrd%</LABEL>", 8)
+        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsSalesQuotePrint.PrintQuote(typQuote.ID, typConnection), iPreviews)
+        IO.File.WriteAllText("/tmp/sp/sq.txt", typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Quote SQ0001 Harbour Traders<", sPage)
+        Assert.Contains(">WIDGET " & typConnection.mlpProcessor.FormatNumber(5.0, "Currency") & "<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseRequestIsPreviewedWithItsLinesAndMarkedPrinted()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_REQUEST", "PurchaseRequest", "RequestNo", "PR")
+        Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True,
+                                                        .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
+        typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
+        Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Request %RequestNo%</LABEL>", 20, 100)
+        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductDescription%</LABEL>", 8)
+        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseRequest.PrintPurchaseRequest(typRequest.ID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Request PR0001<", sPage)
+        Assert.Contains(">Gloves, size L<", sPage)
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [PrintedFlag] FROM [PurchaseRequest]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The web batch summary is laid out from its named layout (no page markup to read): the preview comes.</summary>
+    <Fact>
+    Public Sub AWebBatchSummaryIsPreviewedFromItsLayout()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebBatchSummary", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Web batch %WebBatchID%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [ID] FROM [Param] WHERE [ID] = %WebBatchID%<|END|>"}, typConnection))
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        PreviewMarkups(Sub() bPrinted = clsPrintWebBatch.PrintWebBatchSummary(7, typConnection), iPreviews)
+
+        Assert.True(bPrinted)
+        Assert.Equal(1, iPreviews)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
