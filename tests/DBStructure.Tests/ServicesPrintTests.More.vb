@@ -68,9 +68,11 @@ Partial Public Class ServicesPrintTests
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
         Dim lProductID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [Description], [ConversionQty]) VALUES (@ProductID, 'Carton', 12)", New Hashtable From {{"@ProductID", lProductID}}))
+        Dim lCartonID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 4, 500)", New Hashtable From {{"@ProductID", lProductID}}))
         Dim typQuote As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = lDebtorID, .CustomerReference = "RFQ-12", .WarehouseID = 4,
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}, .SalesOrderExtraCharges = {}}
-        typQuote.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = dbc.Identity, .UnitPrice = 2.5, .LineExtension = 12.5}}
+        typQuote.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 12.5}}
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
         AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %QuoteNo% %CustName%</LABEL>", 20, 100)
         AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Product% %QtyOrd%</LABEL>", 8)
@@ -78,7 +80,6 @@ Partial Public Class ServicesPrintTests
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsSalesQuotePrint.PrintQuote(typQuote.ID, typConnection), iPreviews)
-        IO.File.WriteAllText("/tmp/sp/sq.txt", typConnection.chlHandler.GetMessageHistory())
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
@@ -125,6 +126,54 @@ Partial Public Class ServicesPrintTests
         Assert.True(bPrinted)
         Assert.Equal(1, iPreviews)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A grid of two shown columns (and a hidden one) over two rows, on a form captioned with a row count.</summary>
+    Private Shared Function ListGrid(ByRef frmList As Windows.Forms.Form) As ICSGrid.XtraDBGrid
+        Dim grdList As New ICSGrid.XtraDBGrid
+        Dim gvwList = CType(grdList.MainView, ICSGrid.XtraDBGridView)
+        gvwList.Columns.AddVisible("Code").Width = 120
+        gvwList.Columns.AddVisible("Description").Width = 300
+        gvwList.Columns.AddVisible("Notes").Visible = False
+        Dim tblList As New DataTable("List")
+        For Each sColumn In {"Code", "Description", "Notes"}
+            tblList.Columns.Add(sColumn)
+        Next
+        tblList.Rows.Add("P7", "Pallet wrap", "hidden")
+        tblList.Rows.Add("P8", "Stretch film", "hidden")
+        grdList.DataSource = New DataView(tblList)
+        frmList = New Windows.Forms.Form With {.Text = "Products (2)"}
+        Return grdList
+    End Function
+
+    <Fact>
+    Public Sub AGridIsPreviewedAsAListingOfItsShownColumns()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim frmList As Windows.Forms.Form = Nothing
+        Dim grdList As ICSGrid.XtraDBGrid = ListGrid(frmList)
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        PreviewMarkups(Sub() bPrinted = New clsPrintObject().PrintXtraGrid(frmList, grdList, ICS_Enums.enumPaperLayoutType.PL_Landscape, typConnection, "Active only"), iPreviews)
+
+        Assert.True(bPrinted)
+        Assert.Equal(1, iPreviews)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The same grid through the DevExpress report path (clsXtraGridToReport): its own preview window comes.</summary>
+    <Fact>
+    Public Sub AGridIsPreviewedThroughTheReportToolWhenAsked()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim frmList As Windows.Forms.Form = Nothing
+        Dim grdList As ICSGrid.XtraDBGrid = ListGrid(frmList)
+
+        Dim iPreviews As Integer
+        PreviewMarkups(Sub() Call New clsPrintObject().PrintXtraGrid(frmList, grdList, ICS_Enums.enumPaperLayoutType.PL_Landscape, typConnection, "Active only", bUseDevExpress:=True), iPreviews)
+
+        Assert.Equal(1, iPreviews)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -28,7 +28,7 @@ Partial Public Class ServicesPrintTests
         Dim iShown As Integer
         Dim hdlIdle As EventHandler = Sub()
                                           For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
-                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog AndAlso frmOpen.Visible AndAlso frmOpen.Tag Is Nothing Then
+                                              If (TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog OrElse TypeOf frmOpen Is DevExpress.XtraPrinting.Preview.PrintPreviewFormEx) AndAlso frmOpen.Visible AndAlso frmOpen.Tag Is Nothing Then
                                                   frmOpen.Tag = "closed"
                                                   iShown += 1
                                                   frmOpen.Close()
@@ -45,7 +45,6 @@ Partial Public Class ServicesPrintTests
         Finally
             RemoveHandler Windows.Forms.Application.Idle, hdlIdle
         End Try
-        IO.File.WriteAllText("/tmp/sp/dbg-" & Guid.NewGuid().ToString("N") & ".txt", String.Join(vbLf & "=====" & vbLf, lstMarkup))
         iPreviews = iShown
         Return lstMarkup
     End Function
@@ -414,7 +413,6 @@ Partial Public Class ServicesPrintTests
         Dim bPrinted As Boolean
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() bPrinted = clsPODPrint.PrintPOD(lPODID, 0, typConnection), iPreviews)
 
-        IO.File.WriteAllText("/tmp/sp/pod.txt", typConnection.chlHandler.GetMessageHistory())
         Assert.True(bPrinted)
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
