@@ -423,4 +423,32 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A batch pick job's slip names the job, its batch card and the card's product and work centre WIP bin.</summary>
+    <Fact>
+    Public Sub ABatchPickSlipNamesItsJobAndBatchCard()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT")
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code]) VALUES ('WIP1')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [WIPBinLocationID]) VALUES ('MAIN', @BinID)", New Hashtable From {{"@BinID", dbc.Identity}}))
+        Dim lWarehouseID As Long = dbc.Identity
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)),
+                                                   .UOMID = CLng(dbc.GetDataTable("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lPaint).Rows(0)(0)),
+                                                   .WarehouseID = lWarehouseID, .ScheduledDate = #1/6/2027#, .ScheduledEndDate = #1/6/2027 4:00:00 PM#, .EnteredDate = #1/5/2027#, .BatchProcLines = {}}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = FormulaTests.SeedProduct(typConnection, "RESIN"), .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchPickJob] ([PickNumber], [BatchCardID], [WarehouseID], [Notes]) VALUES ('P0001', @CardID, @WarehouseID, 'Dock 2')", New Hashtable From {{"@CardID", typCard.ID}, {"@WarehouseID", lWarehouseID}}))
+        Dim lPickJobID As Long = dbc.Identity
+        AddSection(typConnection, "BATCH_PICK_JOB_PRINTING_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%PickNo% %BatchNumber% %ProductCode% %Notes% %WIPLocation% %PageNo%</LABEL>", 30)
+        AddSection(typConnection, "BATCH_PICK_JOB_PRINTING_FORMAT", "DocumentFooter", "</REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsBatchPickJobPrint.PrintPickSlip(lPickJobID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Assert.Contains(">P0001 B0001 PAINT Dock 2 WIP1 1 / 1<", Assert.Single(lstMarkup))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
