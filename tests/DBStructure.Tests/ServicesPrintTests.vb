@@ -28,7 +28,7 @@ Partial Public Class ServicesPrintTests
         Dim iShown As Integer
         Dim hdlIdle As EventHandler = Sub()
                                           For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
-                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog AndAlso frmOpen.Visible AndAlso frmOpen.Tag Is Nothing Then
+                                              If (TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog OrElse TypeOf frmOpen Is DevExpress.XtraPrinting.Preview.PrintPreviewFormEx) AndAlso frmOpen.Visible AndAlso frmOpen.Tag Is Nothing Then
                                                   frmOpen.Tag = "closed"
                                                   iShown += 1
                                                   frmOpen.Close()
@@ -68,7 +68,7 @@ Partial Public Class ServicesPrintTests
         Dim lDebtorID As Long = dbc.Identity
         Dim lReceipts As New List(Of Long)
         For Each oReceipt In {New With {.No = "RC1", .Method = lCheque, .Amount = 120D, .Cheque = "000451"}, New With {.No = "RC2", .Method = lCash, .Amount = 30D, .Cheque = ""}}
-            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [CustomerID], [PaymentMethodID], [TotalAmount], [DDChequeReferenceNo], [DDPayeeName], [DDChequeBank]) VALUES (@No, @DebtorID, @Method, @Amount, @Cheque, 'J Smith', 'Westpac')",
+            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [PaymentMethodID], [TotalAmount], [DDChequeReferenceNo], [DDPayeeName], [DDChequeBank]) VALUES (@No, '', '', '2026-03-15', @DebtorID, @Method, @Amount, @Cheque, 'J Smith', 'Westpac')",
                                     New Hashtable From {{"@No", oReceipt.No}, {"@DebtorID", lDebtorID}, {"@Method", oReceipt.Method}, {"@Amount", oReceipt.Amount}, {"@Cheque", oReceipt.Cheque}}))
             lReceipts.Add(dbc.Identity)
         Next
@@ -92,7 +92,11 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("DEP0001", CStr(Assert.Single(dtbDeposit.Rows)("DepositNo")))
         Assert.Equal(2, CInt(dbc.GetDataTable("SELECT COUNT(*) FROM [FMS_CashReceiptsHeader] WHERE [BankDepositID] = " & CLng(dtbDeposit.Rows(0)("ID"))).Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.Equal("clsBankDepositPrint_1" & vbCrLf & "clsBankDepositPrint_2: DEP0001", typConnection.chlHandler.GetMessageHistory().Trim())
+        ' Only the question and the deposit's number were put to the user.
+        Dim sMessages() As String = typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sMessages.Length)
+        Assert.EndsWith(" clsBankDepositPrint_1", sMessages(0))
+        Assert.EndsWith(" clsBankDepositPrint_2: DEP0001", sMessages(1))
     End Sub
 
     ''' <summary>The manual invoice layout and one invoice of it; returns the invoice's ID.</summary>
@@ -190,6 +194,260 @@ Partial Public Class ServicesPrintTests
         Assert.Contains(">Sheet P-7<", sPage)
         Assert.Contains("Y=""32"" WIDTH=""150"" HEIGHT=""6"">WIDGET LOT9 " & typConnection.mlpProcessor.FormatNumber(24.0, "Decimal") & "<", sPage)
         Assert.Contains(">1/1<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>An entered purchase credit of one product line (2 credited, 2 despatched); returns its ID.</summary>
+    Private Shared Function AddPurchaseCredit(typConnection As clsConnectionVars) As Long
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [LongDescription]) VALUES ('PALLET', 'Pallet', 'Wooden pallet')"))
+        Dim lProductID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [Reference], [WarehouseID], [PrincipalID], [StatusID], [SubTotal], [TotalAmount]) VALUES ('PC0001', 'Damaged', 1, -1, @StatusID, 20, 22)",
+                                New Hashtable From {{"@StatusID", clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Entered, typConnection)}}))
+        Dim lCreditID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCreditLine] ([LineNumber], [PurchaseCreditID], [ProductID], [QtyCredited], [QtyDespatched], [UnitCost], [LineExtendedCost], [Tax], [LineTotal], [ProductDesc]) VALUES ('1', @CreditID, @ProductID, 2, 2, 10, 20, 2, 22, 'Wooden pallet')",
+                                New Hashtable From {{"@CreditID", lCreditID}, {"@ProductID", lProductID}}))
+        Return lCreditID
+    End Function
+
+    <Fact>
+    Public Sub APurchaseCreditRequestListsItsLinesAndTheEnteredCreditBecomesRequested()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lCreditID As Long = AddPurchaseCredit(typConnection)
+        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Credit %CreditNo% %Reference%%RePrint%</LABEL>", 30, 297)
+        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%LineNo% %ProductCode% %QtyCredited% %LineTotal%</LABEL>", 8)
+        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">Total %TotalAmount% %PageNo%/%NumPages%</LABEL></REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditRequest.PrintPurchaseCredit(lCreditID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Credit PC0001 Damaged<", sPage)
+        Assert.Contains(">1 PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & " " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & "<", sPage)
+        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & " 1/1<", sPage)
+        Dim rowCredit As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [RequestPrinted], [StatusID] FROM [PurchaseCredit]").Rows(0)
+        Assert.Equal(1, CInt(rowCredit("RequestPrinted")))
+        Assert.Equal(clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Requested, typConnection), CLng(rowCredit("StatusID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseCreditPickingSlipListsItsLinesAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lCreditID As Long = AddPurchaseCredit(typConnection)
+        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Slip %CreditNo% %Reference%%Reprint%</LABEL>", 30, 297)
+        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "LINE_DETAILS_PS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""%LineHeight%"">%LineNo% %ProductCode% %QtyDespatched%</LABEL>", 8)
+        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditPickSlip.PrintPurchaseCreditPickSlip(lCreditID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Slip PC0001 Damaged<", sPage)
+        Assert.Contains(">1 PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & "<", sPage)
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [PickingSlipPrinted] FROM [PurchaseCredit]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>
+    ''' The consignment quote (through the forms printing's legacy path): its lines fill the numbered slots with a unit price
+    ''' of line total over items (the total itself when there are no items), unused slots are cleared, and its extra charges,
+    ''' weight total and company details come from their own tables of the ConsignmentQuote layout.
+    ''' </summary>
+    <Fact>
+    Public Sub AConsignmentQuoteFillsItsLineSlotsWithUnitPricesAndClearsTheRest()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN100', 'Q-7', '2026-08-03')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Reference], [Description], [Items], [Weight], [LineTotal]) VALUES (@ID, 'R1', 'Cartons', 3, 40, 100), (@ID, 'R2', 'Crate', 0, 60, 40)", New Hashtable From {{"@ID", lConsignmentID}}))
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "ConsignmentQuote", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%Consignment_Number% %Consignment_Reference% %CompanyInfo.ABN%</LABEL>" &
+                      "<LABEL X=""10"" Y=""15"" WIDTH=""150"" HEIGHT=""6"">%Reference1% %Description1% %Consignment.Price1% %Consignment.LineTotal1%</LABEL>" &
+                      "<LABEL X=""10"" Y=""25"" WIDTH=""150"" HEIGHT=""6"">%Reference2% %Consignment.Price2%</LABEL><LABEL X=""10"" Y=""35"" WIDTH=""150"" HEIGHT=""6"">[%Reference3%%Reference12%]</LABEL>" &
+                      "<LABEL X=""10"" Y=""45"" WIDTH=""150"" HEIGHT=""6"">%ExtraCharges.Description1% %ExtraCharges.Total1%[%ExtraCharges.Description2%] %LinesTotal.TotalWeight% %PageNo%</LABEL></REPORT>",
+            .SQL_Statement = "<|START|=Consignment>SELECT C.[Consignment_Number], C.[Consignment_Date], C.[Consignment_Reference], '' AS [HeaderChargeTo], '' AS [Instructions], '' AS [HeaderSender], '' AS [HeaderReceiver], '' AS [SalesmanName], 0 AS [Subtotal], 0 AS [ExtraCharges], 0 AS [Tax], 0 AS [Total], " &
+                             "L.[Reference], L.[Items], L.[Pallets], '' AS [CommodityCode], L.[Description], L.[Weight], 0 AS [Height], 0 AS [Width], 0 AS [Length], L.[Cubic], L.[LineTotal] FROM [TMS_Consignment] C INNER JOIN [TMS_ConsignmentLine] L ON L.[ConsignmentID] = C.[ID] WHERE C.[ID] = %cnquoteid% ORDER BY L.[ID]<|END|>" &
+                             "<|START|=CompanyInfo>SELECT 'Acme' AS [CompanyInformation], '12 345 678 901' AS [Company_ABN]<|END|>" &
+                             "<|START|=LinesTotal>SELECT SUM([Weight]) AS [TotalWeight], SUM([Cubic]) AS [TotalCubic] FROM [TMS_ConsignmentLine] WHERE [ConsignmentID] = %cnquoteid%<|END|>" &
+                             "<|START|=ExtraCharges>SELECT 'Tailgate' AS [Description], 15 AS [Total]<|END|>"}, typConnection))
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsCNQuotePrinting.PrintQuote(lConsignmentID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)(0)
+        Assert.Contains(">CN100 Q-7 12 345 678 901<", sPage)
+        Assert.Contains(">R1 Cartons " & typConnection.mlpProcessor.FormatNumber(33.33, "Currency") & " " & typConnection.mlpProcessor.FormatNumber(100.0, "Currency") & "<", sPage)
+        Assert.Contains(">R2 " & typConnection.mlpProcessor.FormatNumber(40.0, "Currency") & "<", sPage)
+        Assert.Contains(">[]<", sPage)
+        Assert.Contains(">Tailgate " & typConnection.mlpProcessor.FormatNumber(15.0, "Currency") & "[] " & typConnection.mlpProcessor.FormatNumber(100.0, "Decimal") & " 1 / 1<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APurchaseOrderIsPreviewedWithItsLinesAndMarkedPrinted()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_ORDER", "PurchaseOrder", "OrderNo", "PO")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
+        Dim lProductID As Long = dbc.Identity
+        Dim lUOMID As Long = TestDatabase.AddParam(typConnection, "UOM", "CTN", 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 12)", New Hashtable From {{"@ProductID", lProductID}, {"@UOMID", lUOMID}}))
+        Dim typOrder As New cls_PurchaseOrder With {.SupplierID = 7, .SupplierName = "Acme Supplies", .WarehouseID = 1, .OrderDate = #2026-04-01#, .Reference = "Q-1",
+                                                    .OrderTypeID = TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_TYPE", "STD", 0), .EnteredByID = 1,
+                                                    .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
+        typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
+        Dim sOrderNo As String = clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection)
+        Assert.StartsWith("PO0001", sOrderNo)
+        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Order %OrderNo% by %EnteredByName%</LABEL>", 20, 100)
+        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL>", 8)
+        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseOrder.PrintPurchaseOrder(typOrder.ID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Order " & sOrderNo & " by Anna Lee<", sPage)
+        Assert.Contains(">WIDGET " & typConnection.mlpProcessor.FormatNumber(3.0, "Decimal") & "<", sPage)
+        Assert.Equal(1, CInt(dbc.GetDataTable("SELECT [PrintedFlag] FROM [PurchaseOrder]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>
+    ''' The withholding tax certificate: a page a copy name; lines of a tax of a numbered type are summed into one row at that
+    ''' type's place, a tax of no type gets its own row (with its description) at the "other" line's place; a company payee's
+    ''' tax ID fills the company boxes and leaves the personal ones blank.
+    ''' </summary>
+    <Fact>
+    Public Sub AWithholdingTaxCertificatePrintsACopyAPageWithItsTaxesSummedByLineType()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lLine1 As Long = AddParamRow(typConnection, "WTAX_TYPE", "L1", eWTTaxType.Line1, 80)
+        AddParamRow(typConnection, "WTAX_TYPE", "L6", 15, 120)
+        Dim lSalary As Long = AddParamRow(typConnection, "WTAX", "SAL", 0, lLine1)
+        Dim lRent As Long = AddParamRow(typConnection, "WTAX", "RENT", 0, 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('WTAX_COPYNAMES', 'O', 'Original'), ('WTAX_COPYNAMES', 'C', 'Copy')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">%FormNo% %WrName% %WrTaxID1%%WrTaxID13% %WdName% [%WdPerID1%] %WdTaxID1%%WdTaxID13% %CopyType%</LABEL>", 40, 297)
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">[%TaxDesc%] %PaymentAmt% %TaxAmt%</LABEL>", 8)
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalTax%</LABEL></REPORT>", 20)
+        Dim typForm As New cls_WTFormPrintDetail With {.FormNo = "WT-9", .WithholderName = "Acme", .WithholderTaxID = "1-2345-67890-12-3", .WithholderAddress = New cls_Address,
+            .WithheldName = "Lessor Co", .WithheldType = eWTWithheldType.Other_than_Individual, .WithheldTaxID = "0-1055-12345-67-8", .WithheldAddress = New cls_Address,
+            .DatePaid = #3/31/2026#, .TotalTaxAmt = 1, .WTLines = New List(Of cls_FMS_WithholdingTax) From {
+                New cls_FMS_WithholdingTax With {.TaxID = lSalary, .PaymentAmount = 100, .WTAmount = 5}, New cls_FMS_WithholdingTax With {.TaxID = lSalary, .PaymentAmount = 50, .WTAmount = 2.5},
+                New cls_FMS_WithholdingTax With {.TaxID = lRent, .PaymentAmount = 20, .WTAmount = 1}}}
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintWTForm.PrintWTForm(typForm, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sPages.Length)
+        ' The copy names in their parameter order (by description).
+        Assert.Contains(">WT-9 Acme 13 Lessor Co [ ] 08 Copy<", sPages(0))
+        Assert.Contains(" Original<", sPages(1))
+        Dim Money As Func(Of Double, String) = Function(d) typConnection.mlpProcessor.FormatNumber(d, "Currency")
+        Assert.Contains("Y=""80"" WIDTH=""150"" HEIGHT=""6"">[] " & Money(150) & " " & Money(7.5) & "<", sPages(0))
+        Assert.Contains("Y=""120"" WIDTH=""150"" HEIGHT=""6"">[RENT] " & Money(20) & " " & Money(1) & "<", sPages(0))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Adds a Param row with NumField1 and NumField2 and returns its ID.</summary>
+    Private Shared Function AddParamRow(typConnection As clsConnectionVars, sParam As String, sCode As String, dNum1 As Decimal, dNum2 As Decimal) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2]) VALUES (@Param, @Code, @Code, @Num1, @Num2)",
+                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Num1", dNum1}, {"@Num2", dNum2}}))
+        Return typConnection.dbcConnector.Identity
+    End Function
+
+    ''' <summary>The formula printout for a quantity: its lines under their mix, scaled from the formula's base quantity.</summary>
+    <Fact>
+    Public Sub AFormulaPrintsItsLinesUnderTheirMixScaledToTheQuantityAsked()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
+        Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 0)
+        Dim lPaintKG As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [ProdAltUOM] WHERE [ProductID] = " & lPaint).Rows(0)(0))
+        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%FormulaCode% %ProductCode% %Quantity%</LABEL>", 30)
+        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "MixLabel", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">Mix %MixName%</LABEL>", 8)
+        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "ProductLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Product% %Quantity%</LABEL>", 8)
+        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsFormulaPrint.PrintFormula(New cls_FormulaPrintCriteria With {.ProductID = lPaint, .FormulaID = typFormula.ID, .Quantity = 200, .UOMID = lPaintKG}, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">PAINT PAINT " & typConnection.mlpProcessor.FormatNumber(200.0, "Decimal") & "<", sPage)
+        Assert.Contains(">Mix Mix<", sPage)
+        Assert.Contains(">RESIN " & typConnection.mlpProcessor.FormatNumber(120.0, "Round_3") & "<", sPage)
+        Assert.Contains(">SOLVENT " & typConnection.mlpProcessor.FormatNumber(80.0, "Round_3") & "<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>
+    ''' A proof of delivery: its consignments under the driver and receiver, each with its pallets (commodity flagged as
+    ''' pallet) and cartons counted, laid out from the sections of the TMS_POD layout.
+    ''' </summary>
+    <Fact>
+    Public Sub AProofOfDeliveryListsItsConsignmentsWithTheirPalletsAndCartons()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([Name], [FirstName], [Surname]) VALUES ('Bob Ray', 'Bob', 'Ray')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_POD] ([DriverID], [ReceivedBy], [DateSigned]) VALUES (@DriverID, 'J Citizen', '2026-08-03T14:30:00')", New Hashtable From {{"@DriverID", dbc.Identity}}))
+        Dim lPODID As Long = dbc.Identity
+        Dim lPallet As Long = AddParamRow(typConnection, "COMMODITY", "PLT", 0, 0), lCarton As Long = AddParamRow(typConnection, "COMMODITY", "CTN", 0, 0)
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [FlagField1] = CASE WHEN [ID] = @Pallet THEN 1 ELSE 0 END WHERE [Param] = 'COMMODITY'", New Hashtable From {{"@Pallet", lPallet}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES ('CN100', 'REF-100', '', '', '', '', '', @PODID)", New Hashtable From {{"@PODID", lPODID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @Pallet, 2), (@ID, @Carton, 5), (@ID, @Carton, 3)",
+                                New Hashtable From {{"@ID", dbc.Identity}, {"@Pallet", lPallet}, {"@Carton", lCarton}}))
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_POD", .LastUpdated = Now, .SQL_Statement = "",
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%DeliveredBy% %ReceivedBy% %PageNo%/%NumPages%</LABEL></HEADER>" &
+                      "<CONS_HEAD HEIGHT=""8""><LABEL X=""10"" Y=""0"" WIDTH=""150"" HEIGHT=""6"">Consignment %Consignment_Reference%</LABEL></CONS_HEAD>" &
+                      "<CONS_LINE HEIGHT=""8""><LABEL X=""10"" Y=""0"" WIDTH=""150"" HEIGHT=""6"">%Number% %Item%</LABEL></CONS_LINE><SPACE_1LINE HEIGHT=""4""></SPACE_1LINE>" &
+                      "<FOOTER HEIGHT=""20""></FOOTER></REPORT>"}, typConnection))
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() bPrinted = clsPODPrint.PrintPOD(lPODID, 0, typConnection), iPreviews)
+
+        Assert.True(bPrinted)
+        Assert.Equal(1, iPreviews)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Bob Ray J Citizen 1/1<", sPage)
+        Assert.Contains(">Consignment REF-100<", sPage)
+        Assert.Contains(">2 PALLET<", sPage)
+        Assert.Contains(">8 CARTON<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A batch pick job's slip names the job, its batch card and the card's product and work centre WIP bin.</summary>
+    <Fact>
+    Public Sub ABatchPickSlipNamesItsJobAndBatchCard()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT")
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code]) VALUES ('WIP1')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [WIPBinLocationID]) VALUES ('MAIN', @BinID)", New Hashtable From {{"@BinID", dbc.Identity}}))
+        Dim lWarehouseID As Long = dbc.Identity
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)),
+                                                   .UOMID = CLng(dbc.GetDataTable("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lPaint).Rows(0)(0)),
+                                                   .WarehouseID = lWarehouseID, .ScheduledDate = #1/6/2027#, .ScheduledEndDate = #1/6/2027 4:00:00 PM#, .EnteredDate = #1/5/2027#, .BatchProcLines = {}}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = FormulaTests.SeedProduct(typConnection, "RESIN"), .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchPickJob] ([PickNumber], [BatchCardID], [WarehouseID], [Notes]) VALUES ('P0001', @CardID, @WarehouseID, 'Dock 2')", New Hashtable From {{"@CardID", typCard.ID}, {"@WarehouseID", lWarehouseID}}))
+        Dim lPickJobID As Long = dbc.Identity
+        AddSection(typConnection, "BATCH_PICK_JOB_PRINTING_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%PickNo% %BatchNumber% %ProductCode% %Notes% %WIPLocation% %PageNo%</LABEL>", 30)
+        AddSection(typConnection, "BATCH_PICK_JOB_PRINTING_FORMAT", "DocumentFooter", "</REPORT>", 20)
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsBatchPickJobPrint.PrintPickSlip(lPickJobID, typConnection), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Assert.Contains(">P0001 B0001 PAINT Dock 2 WIP1 1 / 1<", Assert.Single(lstMarkup))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
