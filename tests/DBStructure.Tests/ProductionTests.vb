@@ -299,6 +299,8 @@ Public Class ProductionTests
                                                      ._BatchCard = typCard, ._ReservePackageNumbers = True}
         typJob.PickJobLines.Add(New cls_FML_BatchPickJobLine With {.LineNumber = "1", .ProductID = lResin, .MixName = "Mix", .Quantity = 120, .SOHQuantity = 120, .NeededQty = 120, .NeededSOHQty = 120, ._UOMConvQty = 1})
 
+        ' The product's units are cached for the process by product ID: another test's product of that ID is dropped.
+        clsProdAltUOM.ClearProdAltUOMCache(typConnection)
         Assert.True(clsBatchPickJob.InsertFML_BatchPickJob(typJob, False, False, typConnection))
 
         ' Two pallets: two numbers are reserved for the card, one stays free.
