@@ -1,0 +1,161 @@
+Imports DBConnector
+Imports System.IO
+
+''' <summary>The print jobs of transport, warehouse and manufacturing, run to preview (page markup read first) or PDF, on the stand-in database.</summary>
+Public Class AreaPrintTests
+
+    ''' <summary>Signs in a super user, runs actPrint, and returns the first page markup shown, closing each preview (bPreviewShown when one came).</summary>
+    Private Shared Function PreviewMarkup(typConnection As clsConnectionVars, actPrint As Action, ByRef bPreviewShown As Boolean) As String
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Dim sMarkup As String = Nothing
+        Dim bShown As Boolean
+        Dim hdlIdle As EventHandler = Sub()
+                                          For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog Then
+                                                  bShown = True
+                                                  frmOpen.Close()
+                                              ElseIf frmOpen.Text = "Page markup" Then
+                                                  sMarkup &= frmOpen.Controls.OfType(Of Windows.Forms.TextBox).Single().Text
+                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.Cancel
+                                              End If
+                                          Next
+                                      End Sub
+        AddHandler Windows.Forms.Application.Idle, hdlIdle
+        Try
+            actPrint()
+        Finally
+            RemoveHandler Windows.Forms.Application.Idle, hdlIdle
+        End Try
+        bPreviewShown = bShown
+        Return sMarkup
+    End Function
+
+    Private Shared Sub AddFormat(typConnection As clsConnectionVars, sName As String, sLabel As String, sSQL As String)
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = sName, .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">" & sLabel & "</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>" & sSQL & "<|END|>"}, typConnection))
+    End Sub
+
+    Private Shared Function Scalar(typConnection As clsConnectionVars, sSQL As String) As Object
+        Return typConnection.dbcConnector.GetDataSet(sSQL).Tables(0).Rows(0)(0)
+    End Function
+
+    Private Shared Function NewFolder() As String
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "AreaPrintTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+        Return sFolder
+    End Function
+
+    <Fact>
+    Public Sub AConsignmentPreviewsWithItsFreightTypeAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lRoadID As Long = TestDatabase.AddParam(typConnection, "FREIGHT_TYPE", "ROAD", 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [FreightTypeID]) VALUES ('CN0001', 'PO77', '', '', '', '', @FreightTypeID)", New Hashtable From {{"@FreightTypeID", lRoadID}}))
+        Dim lConsignmentID As Long = dbc.Identity
+        AddFormat(typConnection, "tms_consignment", "%Consignment_Number% %Consignment_Reference% %FreightType% by %UserName%",
+                  "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
+        Dim bShown As Boolean
+        Dim bResult As Boolean
+        ' The format and its data go to the preview as they are (no page markup to read first).
+        PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrint.PrintConsignment(lConsignmentID, typConnection), bShown)
+
+        Assert.True(bResult)
+        Assert.True(bShown)
+        Assert.Equal(1, CInt(Scalar(typConnection, "SELECT [PrintCount] FROM [TMS_Consignment] WHERE [PrintedFlag] = 1")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReturnRequestPreviewsAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNPickupRequest] ([Consignment_Number], [Consignment_Reference]) VALUES ('RR0001', 'RET9')"))
+        Dim lRequestID As Long = dbc.Identity
+        AddFormat(typConnection, "TMS_Consignment_ReturnRequest", "Return %Consignment_Number% %Consignment_Reference%",
+                  "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_CNPickupRequest] WHERE [ID] = %consignmentid%")
+        Dim bShown As Boolean
+        Dim bResult As Boolean
+        PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrint.PrintConsignReturnRequest(lRequestID, typConnection), bShown)
+
+        Assert.True(bResult)
+        Assert.True(bShown)
+        Assert.Equal(1, CInt(Scalar(typConnection, "SELECT [PrintCount] FROM [TMS_CNPickupRequest] WHERE [PrintedFlag] = 1")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnOnlinePickupRequestPrintsToPdfInItsOwnFormatWhenTheWebDefaultAsks()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        ProductTests.AddPreference(typConnection, "WEB", "PRINT_ONLINE_PICKUP_REQUEST", clsYesNoVar.Yes(typConnection))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN0001')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        ' Only the pickup request's format is set up, so a PDF comes only from it.
+        AddFormat(typConnection, "Online_Pickup_Request", "Pickup %Consignment_Number%", "SELECT [Consignment_Number] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsConsignmentPrint.PrintOnline_Pickup_RequestToPDF(lConsignmentID, sFolder, "CN0001.pdf", typConnection))
+
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "CN0001.pdf"), 0, 4))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AWebConsignmentPreviewsItsOriginalAndCopy()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference]) VALUES ('CN0001', 'PO77')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        For Each sName As String In {"webconsignment", "webconsignmentcopy"}
+            AddFormat(typConnection, sName, sName & " %Consignment_Number%", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
+        Next
+        Dim bShown As Boolean
+        Dim bResult As Boolean
+        PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrintWeb.PrintConsignment(lConsignmentID, typConnection), bShown)
+
+        Assert.True(bResult)
+        Assert.True(bShown)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AWebQuotePreviewsItsLinesChargesAndTotals()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN0001', 'PO77', '2027-01-06')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebConsignment_Quote", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Quote %Consignment_Number% for %HeaderChargeTo%: %Reference1% %Items1% | %Reference2% | %ExtraCharges.Description1% %ExtraCharges.Total1% | total %Consignment.Total% page %PageNo%</LABEL></REPORT>",
+            .SQL_Statement = "<|START|=Consignment>SELECT C.[Consignment_Number], C.[Consignment_Date], 'Acme' AS HeaderChargeTo, '' AS Instructions, '' AS HeaderSender, '' AS HeaderReceiver, '' AS SalesmanName, 100 AS Subtotal, 10 AS ExtraCharges, 11 AS Tax, 121 AS Total, C.[Consignment_Reference] AS Reference, 3 AS Items, 1 AS Pallets, '' AS CommodityCode, '' AS Description, 5 AS Weight, 1 AS Height, 1 AS Width, 1 AS Length, 1 AS Cubic FROM [TMS_Consignment] C WHERE C.[ID] = %connoteid%<|END|>" &
+                             "<|START|=CompanyInfo>SELECT 'Acme Logistics' AS CompanyInformation, '12 345' AS Company_ABN<|END|><|START|=LinesTotal>SELECT 5 AS TotalWeight, 1 AS TotalCubic<|END|><|START|=ExtraCharges>SELECT 'Tailgate' AS Description, 10 AS Total<|END|>"}, typConnection))
+        Dim bShown As Boolean
+        Dim bResult As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrintWeb.PrintWebQuote(lConsignmentID, typConnection), bShown)
+
+        Assert.True(bResult)
+        Assert.True(bShown)
+        Assert.Matches("Quote CN0001 for Acme: PO77 3 \|  \| Tailgate \S*10\.00 \| total \S*121\.00 page 1 / 1", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DriverAndSubcontractorPaymentsPrintToPdfAsRecipientCreatedInvoices()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddFormat(typConnection, "FMS_RecipientCreatedInvoice", "RCTI %Payment%", "SELECT 'D' || '%DriverPaymtID%' || 'S' || '%SubcontractorPaymentID%' AS Payment")
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsDriverPaymt.PrintPaymentToPDF(7, sFolder & "D7.pdf", typConnection))
+        Assert.True(clsSubcontractorPayment.PrintPaymentToPDF(8, sFolder & "S8.pdf", typConnection))
+
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "D7.pdf"), 0, 4))
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "S8.pdf"), 0, 4))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+End Class
