@@ -158,4 +158,81 @@ Public Class AreaPrintTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    <Fact>
+    Public Sub AStockMovementPreviewsItsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [StockMovement] ([StockMovementNo], [StockMovementDate], [FromWarehouseID], [ToWarehouseID], [Reference]) VALUES ('SM0001', '2027-01-06', @WarehouseID, @WarehouseID, 'Tidy')", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
+            Dim lMovementID As Long = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [StockMovementLine] ([StockMovementID], [ProductID], [UOMID], [TransferQty], [SOHQuantity]) VALUES (@MovementID, @ProductID, @UOMID, 4, 10)", New Hashtable From {{"@MovementID", lMovementID}, {"@ProductID", lIDs(3)}, {"@UOMID", lIDs(4)}}))
+            For Each sSection As String() In {({"DocumentHeader-Transfer", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Movement %MovementNo% %Reference% from %FromWHCode%</LABEL>", "20"}),
+                                              ({"LineDetail-Transfer", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""190"" HEIGHT=""6"">Line %ProductCode% %TfrQty% %UOMCode%</LABEL>", "6"}),
+                                              ({"DocumentFooter-Transfer", "</REPORT>", "10"})}
+                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES ('STOCK_MOVEMENT_PRINT_FORMAT', @Code, @Code, @Layout, @Height, 297, GETDATE())",
+                                     New Hashtable From {{"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}}))
+            Next
+            Dim bShown As Boolean
+            Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsStockMovementPrint.PrintStockMovement(lMovementID, False, typConnection), bShown)
+
+            Assert.True(bShown)
+            Assert.Contains("Movement SM0001 Tidy from WH4", sMarkup)
+            Assert.Matches("Line NUT 4(\.0+)? EACH", sMarkup)
+        End With
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentLabelsSentToAPrinterMeetOnlyTheMissingPrinter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerReference]) VALUES ('CN0001', 'PO77', 'C9')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        AddFormat(typConnection, "Consignment_Label", "%Consignment_Number% %CustomerReference%",
+                  "SELECT [Consignment_Number], [Consignment_Reference], [CustomerReference] FROM [TMS_Consignment] WHERE [ID] = %CONNOTEID%")
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
+
+        Assert.True(clsConsignmentLabel.PrintToPrinter(lConsignmentID, New Drawing.Printing.PrinterSettings, typConnection, 1))
+
+        ' The labels were laid out; the device is all that failed (this machine has no printer).
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory()
+        Assert.Single(Text.RegularExpressions.Regex.Matches(sHistory, "^\d{4}-\d\d-\d\d ", Text.RegularExpressions.RegexOptions.Multiline))
+        Assert.Contains("PrintLabel: No printers are installed.", sHistory)
+    End Sub
+
+    <Fact>
+    Public Sub AStockLabelPreviewsItsProductAndBatch()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [Serial_Batch] = 'LOT7'"))
+        Dim lBatchBinID As Long = CLng(Scalar(typConnection, "SELECT [ID] FROM [WMS_ProdWHBatchBin]"))
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "prod_receiptlabels_alt", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %ProductDesc% batch %Batch% use by %UseByDate%</LABEL></REPORT>"}, typConnection))
+        Dim bShown As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsStockOrderReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection), bShown)
+
+        Assert.True(bShown)
+        Assert.Contains("NUT Nut batch LOT7 use by ....", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RecordLabelsSentToAPrinterAreLaidOutAndMeetOnlyTheMissingPrinter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddFormat(typConnection, "RMS_Barcode_Label", "Record %BarCode%", "SELECT 1 AS One")
+        ' The suite's callers keep printing failures from message boxes while messages are suppressed.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Print_Preview.PrintPreview.ErrorException = Nothing
+
+        ' The default printer: under Mono, naming a printer on a machine that has none already fails in PrinterSettings.
+        clsRMS_Records.PrintLabels(New Dictionary(Of Long, String) From {{1, "R0001"}, {2, "R0002"}}, 2, "", New Hashtable, Nothing, typConnection)
+
+        ' The job hands the device's failure to no one: it stays in PrintPreview.ErrorException.
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
