@@ -235,4 +235,19 @@ Public Class AreaPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AManualTransportInvoicePreviewsAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
+        Dim lInvoiceID As Long = dbc.Identity
+        AddFormat(typConnection, "TMS_ManualInvoice", "Invoice %InvoiceNo%", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%")
+        Dim bShown As Boolean
+        PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Manual(lInvoiceID, typConnection), bShown)
+
+        Assert.True(bShown)
+        Assert.Equal(1, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
