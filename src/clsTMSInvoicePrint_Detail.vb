@@ -67,11 +67,12 @@ Public Class clsTMSInvoicePrint_Detail
     Private _decTotalFuelLevy As Decimal 'holds total fuellevy for display in summary
 
     ''' <summary>
-    ''' The format cache is shared. It is reloaded when empty, when the UI language changes, or when
-    ''' the format rows were updated after _dteLastUpdated.
+    ''' The format cache is shared. It is reloaded when empty, when another format set is asked for,
+    ''' when the UI language changes, or when the format rows were updated after _dteLastUpdated.
     ''' </summary>
     Private Shared _hstFormats As Hashtable
     Private Shared _lLastLanguageID As Long
+    Private Shared _sLastFormatName As String
     Private Shared _dteLastUpdated As Date
     Private Shared _sReprint As String
     ''' <summary>
@@ -350,6 +351,7 @@ Public Class clsTMSInvoicePrint_Detail
                     dtvFormats.Sort = "LastUpdated DESC"
                     _dteLastUpdated = dtvFormats(0).Item("LastUpdated")
                     _lLastLanguageID = _typConnection.chlHandler.Language.CurrentLanguageID
+                    _sLastFormatName = sInvoicePrintingFormat
             End Select
 
             Exit Sub
@@ -377,7 +379,7 @@ Public Class clsTMSInvoicePrint_Detail
 
             ' Reloading on a language change matters because the templates are fetched per current
             ' language.
-            If _hstFormats Is Nothing Or _lLastLanguageID <> _typConnection.chlHandler.Language.CurrentLanguageID Then
+            If _hstFormats Is Nothing Or _sLastFormatName <> sInvoiceFormatName Or _lLastLanguageID <> _typConnection.chlHandler.Language.CurrentLanguageID Then
                 LoadFormats(sInvoiceFormatName)
             Else
                 If clsCommonFunctions.IsUpdatedSince(_dteLastUpdated, sInvoiceFormatName, typConnection) Then LoadFormats(sInvoiceFormatName)

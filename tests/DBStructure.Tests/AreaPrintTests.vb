@@ -250,34 +250,61 @@ Public Class AreaPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    <Fact>
-    Public Sub ADetailedTransportInvoicePreviewsItsConsignmentNotesAndRemittance()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+    ''' <summary>Adds a transport invoice layout: its title, a summary with the consignment's notes, the remittance part.</summary>
+    Private Shared Sub AddInvoiceLayout(typConnection As clsConnectionVars, sFormat As String, sTitle As String, dteUpdated As Date)
+        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">" & sTitle & " %InvoiceNo%</LABEL>", "20"}),
+                                          ({"SummaryDetails", "<LABEL X=""10"" Y=""100"" WIDTH=""190"" HEIGHT=""6"">Notes %CRMNotes% total %TotalAmount%</LABEL>", "20"}),
+                                          ({"RemittanceDetails", "<LABEL X=""10"" Y=""200"" WIDTH=""190"" HEIGHT=""6"">Remit %InvoiceNo%</LABEL>", "20"}),
+                                          ({"DocumentFooter", "</REPORT>", "10"})}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES (@Format, @Code, @Code, @Layout, @Height, @Updated)",
+                                    New Hashtable From {{"@Format", sFormat}, {"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}, {"@Updated", dteUpdated}}))
+        Next
+    End Sub
+
+    ''' <summary>A saved invoice of one consignment, which has two notes (a line framed in asterisks is not printed). Returns the invoice's ID.</summary>
+    Private Shared Function SavedTransportInvoice(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN0001', 'PO77', '', '', '', '')"))
         Dim lConsignmentID As Long = dbc.Identity
-        ' Two notes of the consignment; a line framed in asterisks is not printed.
         Assert.True(dbc.ExecSQL("INSERT INTO [CRM_Notes] ([DocReferenceID], [Detail]) VALUES (@ID, '**** system ****'), (@ID, 'Call before delivery')", New Hashtable From {{"@ID", lConsignmentID}}))
-        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Invoice %InvoiceNo%</LABEL>", "20"}),
-                                          ({"SummaryDetails", "<LABEL X=""10"" Y=""100"" WIDTH=""190"" HEIGHT=""6"">Notes %CRMNotes% total %TotalAmount%</LABEL>", "20"}),
-                                          ({"RemittanceDetails", "<LABEL X=""10"" Y=""200"" WIDTH=""190"" HEIGHT=""6"">Remit %InvoiceNo%</LABEL>", "20"}),
-                                          ({"DocumentFooter", "</REPORT>", "10"})}
-            Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', @Code, @Code, @Layout, @Height, GETDATE())",
-                                    New Hashtable From {{"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}}))
-        Next
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustName = "Acme Stores", .DateField1 = #1/6/2027#, .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110, .ExchangeRate = 1}
         typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 110, .LineID = 1, .NumField1 = lConsignmentID, .TextField1 = "CN0001"}}
         typInvoice.InvoiceDistributions = {}
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Return typInvoice.ID
+    End Function
+
+    <Fact>
+    Public Sub ADetailedTransportInvoicePreviewsItsConsignmentNotesAndRemittance()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoiceID As Long = SavedTransportInvoice(typConnection)
+        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT_DETAIL", "Invoice", Now)
         Dim bShown As Boolean
-        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Detail(typInvoice.ID, typConnection), bShown)
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lInvoiceID, typConnection), bShown)
 
         Assert.True(bShown)
         Assert.Contains("Invoice INV0001", sMarkup)
         Assert.Matches("Notes Call before delivery\s+total \S*110\.00", sMarkup)
         Assert.Contains("Remit INV0001", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoicePreviewedAfterADetailedOneTakesItsOwnLayout()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoiceID As Long = SavedTransportInvoice(typConnection)
+        ' The plain layout is older than the detailed one, which is kept (shared) once read.
+        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT", "Tax invoice", #1/1/2026#)
+        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT_DETAIL", "Detailed invoice", Now)
+        Dim bShown As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub()
+                                                                 clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lInvoiceID, typConnection)
+                                                                 clsTMSInvoicePrint_Detail.PrintInvoice(lInvoiceID, typConnection)
+                                                             End Sub, bShown)
+
+        Assert.Matches("(?s)^[^<]*<REPORT.*Detailed invoice INV0001.*</REPORT>\s*<REPORT.*Tax invoice INV0001", sMarkup)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
