@@ -308,4 +308,48 @@ Public Class AreaPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>The application server as the third-party invoice print meets it: it holds one file at a path named with Windows separators.</summary>
+    Private Class InvoiceDocumentServer
+        Implements SystemPublicInterface.iPublicInterface
+        Public ReadOnly Asked As New List(Of String)
+        Public Function GetFile(sPath As String) As SystemPublicInterface.cls_FileStructure Implements SystemPublicInterface.iPublicInterface.GetFile
+            Asked.Add(sPath)
+            If sPath <> "D:\ConInv\CN0001\INV77.png" Then Return New SystemPublicInterface.cls_FileStructure
+            Return New SystemPublicInterface.cls_FileStructure With {.Filename = "INV77.png", .FileContent = {1, 2, 3}}
+        End Function
+        Public Function SaveFile(typFile As SystemPublicInterface.cls_FileStructure) As Boolean Implements SystemPublicInterface.iPublicInterface.SaveFile
+            Return False
+        End Function
+        Public Function DeleteFile(sPath As String) As Boolean Implements SystemPublicInterface.iPublicInterface.DeleteFile
+            Return False
+        End Function
+        Public Function GetDocumentStorage(lDocStorageID As Long, lUserID As Long, sDatabaseCode As String) As SystemPublicInterface.cls_FileStructure Implements SystemPublicInterface.iPublicInterface.GetDocumentStorage
+            Return Nothing
+        End Function
+        Public Function GetErrorMessage() As String Implements SystemPublicInterface.iPublicInterface.GetErrorMessage
+            Return ""
+        End Function
+        Public Function IsOkClosePeriod(sDatabaseCode As String, sGLPeriod As String) As SystemPublicInterface.cls_IsOkToClosePeriod_Result Implements SystemPublicInterface.iPublicInterface.IsOkClosePeriod
+            Return Nothing
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub AThirdPartyInvoiceIsFetchedFromTheServerForThePrinterAndItsCopyRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [DirectoryConfig] ([DirectoryTypeID], [DirectoryPath]) SELECT [ID], 'D:\ConInv' FROM [Param] WHERE [Param] = 'DIRECTORY_TYPE' AND [Code] = 'CN_INVOICE_DOCUMENT'"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [ConsignmentInvoiceDocument] ([Reference], [Filename], [ConsignmentID], [FolderName]) VALUES ('INV77', 'INV77.png', 5, 'CN0001')"))
+        Dim clsServer As New InvoiceDocumentServer
+        typConnection.chlHandler.ServerInterface = clsServer
+        ' The local copy goes to the user's TMP folder, which Windows always names.
+        If Environment.GetEnvironmentVariable("TMP") Is Nothing Then Environment.SetEnvironmentVariable("TMP", Path.GetTempPath())
+
+        Assert.True(clsTMS_ThirdPartyInvoice.PrintInvoice(5, New Drawing.Printing.PrinterSettings, typConnection))
+
+        Assert.Equal({"D:\ConInv\CN0001\INV77.png"}, clsServer.Asked)
+        Assert.False(File.Exists(Path.Combine(Environment.GetEnvironmentVariable("TMP"), "INV77.png")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
