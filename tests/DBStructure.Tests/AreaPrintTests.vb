@@ -352,4 +352,33 @@ Public Class AreaPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APalletLoadsDespatchDocketsGoToThePrinterOnceAnOrderAndAreCounted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PalletLoad] ([LoadNo]) VALUES ('PL0001')"))
+        Dim lLoadID As Long = dbc.Identity
+        ' Two orders: the first with two lines on the load, the second with one.
+        For Each sOrderNo As String In {"SO0001", "SO0002"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo]) VALUES (@No)", New Hashtable From {{"@No", sOrderNo}}))
+            Dim lOrderID As Long = dbc.Identity
+            For iLine As Integer = If(sOrderNo = "SO0001", 1, 2) To 2
+                Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID]) VALUES (@ID)", New Hashtable From {{"@ID", lOrderID}}))
+                Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PalletLoadLine] ([PalletLoadID], [SalesOrderLineID]) VALUES (@LoadID, @LineID)", New Hashtable From {{"@LoadID", lLoadID}, {"@LineID", dbc.Identity}}))
+            Next
+        Next
+        AddFormat(typConnection, clsSalesOrderPickSlip.DespatchDocketFormat, "Docket %OrderNo%", "SELECT [OrderNo] FROM [SalesOrder] WHERE [ID] = %SalesOrderID%")
+        ' The suite's callers keep printing failures from message boxes while messages are suppressed.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Print_Preview.PrintPreview.ErrorException = Nothing
+
+        clsPalletLoad.PrintDespatchDockets(lLoadID, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection)
+
+        Assert.Equal(2, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [SalesOrder] WHERE [DespatchDockedPrinted] = 1")))
+        ' The dockets were laid out; the device is all that failed (this machine has no printer), and the job hands that on to no one.
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
