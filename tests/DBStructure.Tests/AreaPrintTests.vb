@@ -381,4 +381,37 @@ Public Class AreaPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub BatchCardPickSlipsGoToThePrinterAndPutTheCardsInProgress()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
+        Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, FormulaTests.SeedProduct(typConnection, "SOLVENT"), 0D)
+        ' Products are stored in their stock unit (the slip splits stock into storage units).
+        Assert.True(dbc.ExecSQL("UPDATE [Product] SET [Storage_UOMID] = [SOH_UOMID]"))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .FormulaID = typFormula.ID, .FormulaQty = 200, .UOMID = CLng(Scalar(typConnection, "SELECT [SOH_UOMID] FROM [Product] WHERE [Code] = 'PAINT'")),
+                                                   .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)), .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .ScheduledEndDate = #1/6/2027 4:00:00 PM#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Pick %PickNo% %ProductCode%</LABEL>", "20"}),
+                                          ({"LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""190"" HEIGHT=""6"">%Product% %Quantity%</LABEL>", "6"}),
+                                          ({"DocumentFooter", "</REPORT>", "10"})}
+            Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('BATCH_PICK_JOB_PRINTING_FORMAT', @Code, @Code, @Layout, @Height, GETDATE())",
+                                    New Hashtable From {{"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}}))
+        Next
+        ' The suite's callers keep printing failures from message boxes while messages are suppressed.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Print_Preview.PrintPreview.ErrorException = Nothing
+
+        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {typCard.ID}, True, typConnection, New Drawing.Printing.PrinterSettings))
+
+        Assert.Equal(CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection)), CLng(Scalar(typConnection, "SELECT [StatusID] FROM [FML_BatchCard]")))
+        ' The slips were laid out; the device is all that failed (this machine has no printer), and the job hands that on to no one.
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
