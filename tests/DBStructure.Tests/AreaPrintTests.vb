@@ -266,6 +266,7 @@ Public Class AreaPrintTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN0001', 'PO77', '', '', '', '')"))
         Dim lConsignmentID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [CRM_Notes] ([DocReferenceID], [Detail]) VALUES (@ID, '**** system ****'), (@ID, 'Call before delivery')", New Hashtable From {{"@ID", lConsignmentID}}))
@@ -381,12 +382,13 @@ Public Class AreaPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    <Fact>
-    Public Sub BatchCardPickSlipsGoToThePrinterAndPutTheCardsInProgress()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+    ''' <summary>An entered card for 200 of paint by its formula (resin and solvent), with the pick job layout; returns the card's ID.</summary>
+    Private Shared Function EnteredPaintBatchCard(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
         TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "")
+        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
         Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, FormulaTests.SeedProduct(typConnection, "SOLVENT"), 0D)
         ' Products are stored in their stock unit (the slip splits stock into storage units).
         Assert.True(dbc.ExecSQL("UPDATE [Product] SET [Storage_UOMID] = [SOH_UOMID]"))
@@ -404,11 +406,32 @@ Public Class AreaPrintTests
         ' The suite's callers keep printing failures from message boxes while messages are suppressed.
         Print_Preview.PrintPreview.SuppressErrors = True
         Print_Preview.PrintPreview.ErrorException = Nothing
+        Return typCard.ID
+    End Function
 
-        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {typCard.ID}, True, typConnection, New Drawing.Printing.PrinterSettings))
+    <Fact>
+    Public Sub BatchCardPickSlipsGoToThePrinterAndPutTheCardsInProgress()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCardID As Long = EnteredPaintBatchCard(typConnection)
+
+        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {lCardID}, True, typConnection, New Drawing.Printing.PrinterSettings))
 
         Assert.Equal(CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection)), CLng(Scalar(typConnection, "SELECT [StatusID] FROM [FML_BatchCard]")))
         ' The slips were laid out; the device is all that failed (this machine has no printer), and the job hands that on to no one.
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BatchCardsPickJobsAreMadeAndGoToThePrinter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCardID As Long = EnteredPaintBatchCard(typConnection)
+
+        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {lCardID}, False, typConnection, New Drawing.Printing.PrinterSettings))
+
+        ' One pick job for the card, picking its resin and solvent.
+        Assert.Equal(2, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FML_BatchPickJobLine] L INNER JOIN [FML_BatchPickJob] J ON J.[ID] = L.[BatchPickJobID] WHERE J.[BatchCardID] = " & lCardID)))
         Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
         Print_Preview.PrintPreview.ErrorException = Nothing
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
