@@ -4,7 +4,7 @@ Imports System.IO
 ''' <summary>The print jobs of transport, warehouse and manufacturing, run to preview (page markup read first) or PDF, on the stand-in database.</summary>
 Public Class AreaPrintTests
 
-    ''' <summary>Signs in a super user, runs actPrint, and returns the first page markup shown, closing each preview (bPreviewShown when one came).</summary>
+    ''' <summary>Signs in a super user, runs actPrint, and returns the page markup shown, closing each preview (bPreviewShown when one came) and answering OK to a print dialog.</summary>
     Private Shared Function PreviewMarkup(typConnection As clsConnectionVars, actPrint As Action, ByRef bPreviewShown As Boolean) As String
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
@@ -17,6 +17,8 @@ Public Class AreaPrintTests
                                               If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog Then
                                                   bShown = True
                                                   frmOpen.Close()
+                                              ElseIf frmOpen.Text = "Print" AndAlso frmOpen.GetType().Name = "DialogForm" Then
+                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.OK
                                               ElseIf frmOpen.Text = "Page markup" Then
                                                   sMarkup &= frmOpen.Controls.OfType(Of Windows.Forms.TextBox).Single().Text
                                                   frmOpen.DialogResult = Windows.Forms.DialogResult.Cancel
@@ -247,6 +249,29 @@ Public Class AreaPrintTests
 
         Assert.True(bShown)
         Assert.Equal(1, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABatchOfManualTransportInvoicesGoesToThePrinterChosenAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim dicInvoices As New Dictionary(Of Long, String)
+        For Each sInvoiceNo As String In {"INV0001", "INV0002"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES (@No, 0)", New Hashtable From {{"@No", sInvoiceNo}}))
+            dicInvoices.Add(dbc.Identity, sInvoiceNo)
+        Next
+        AddFormat(typConnection, "TMS_ManualInvoice", "Invoice %InvoiceNo%", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%")
+        ' The suite's callers keep printing failures from message boxes while messages are suppressed.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Dim bShown As Boolean
+        ' The printer is chosen in the print dialog (answered OK).
+        PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintBatchManualInvoice(dicInvoices, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection), bShown)
+
+        Assert.Equal(2, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1")))
+        ' The invoices were laid out; the device is all that failed (this machine has no printer), and the job hands that on to no one.
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
