@@ -1,0 +1,465 @@
+Imports DBConnector
+Imports System.IO
+
+''' <summary>The print jobs of transport, warehouse and manufacturing, run to preview (page markup read first) or PDF, on the stand-in database.</summary>
+Public Class AreaPrintTests
+
+    ''' <summary>Signs in a super user, runs actPrint, and returns the page markup shown, closing each preview (bPreviewShown when one came) and answering OK to a print dialog.</summary>
+    Private Shared Function PreviewMarkup(typConnection As clsConnectionVars, actPrint As Action, ByRef bPreviewShown As Boolean) As String
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Dim sMarkup As String = Nothing
+        Dim bShown As Boolean
+        Dim hdlIdle As EventHandler = Sub()
+                                          For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog Then
+                                                  bShown = True
+                                                  frmOpen.Close()
+                                              ElseIf frmOpen.Text = "Print" AndAlso frmOpen.GetType().Name = "DialogForm" Then
+                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.OK
+                                              ElseIf frmOpen.Text = "Page markup" Then
+                                                  sMarkup &= frmOpen.Controls.OfType(Of Windows.Forms.TextBox).Single().Text
+                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.Cancel
+                                              End If
+                                          Next
+                                      End Sub
+        AddHandler Windows.Forms.Application.Idle, hdlIdle
+        Try
+            actPrint()
+        Finally
+            RemoveHandler Windows.Forms.Application.Idle, hdlIdle
+        End Try
+        bPreviewShown = bShown
+        Return sMarkup
+    End Function
+
+    Private Shared Sub AddFormat(typConnection As clsConnectionVars, sName As String, sLabel As String, sSQL As String)
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = sName, .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">" & sLabel & "</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>" & sSQL & "<|END|>"}, typConnection))
+    End Sub
+
+    Private Shared Function Scalar(typConnection As clsConnectionVars, sSQL As String) As Object
+        Return typConnection.dbcConnector.GetDataSet(sSQL).Tables(0).Rows(0)(0)
+    End Function
+
+    Private Shared Function NewFolder() As String
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "AreaPrintTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+        Return sFolder
+    End Function
+
+    <Fact>
+    Public Sub AConsignmentPreviewsWithItsFreightTypeAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lRoadID As Long = TestDatabase.AddParam(typConnection, "FREIGHT_TYPE", "ROAD", 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [FreightTypeID]) VALUES ('CN0001', 'PO77', '', '', '', '', @FreightTypeID)", New Hashtable From {{"@FreightTypeID", lRoadID}}))
+        Dim lConsignmentID As Long = dbc.Identity
+        AddFormat(typConnection, "tms_consignment", "%Consignment_Number% %Consignment_Reference% %FreightType% by %UserName%",
+                  "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
+        Dim bShown As Boolean
+        Dim bResult As Boolean
+        ' The format and its data go to the preview as they are (no page markup to read first).
+        PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrint.PrintConsignment(lConsignmentID, typConnection), bShown)
+
+        Assert.True(bResult)
+        Assert.True(bShown)
+        Assert.Equal(1, CInt(Scalar(typConnection, "SELECT [PrintCount] FROM [TMS_Consignment] WHERE [PrintedFlag] = 1")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReturnRequestPreviewsAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNPickupRequest] ([Consignment_Number], [Consignment_Reference]) VALUES ('RR0001', 'RET9')"))
+        Dim lRequestID As Long = dbc.Identity
+        AddFormat(typConnection, "TMS_Consignment_ReturnRequest", "Return %Consignment_Number% %Consignment_Reference%",
+                  "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_CNPickupRequest] WHERE [ID] = %consignmentid%")
+        Dim bShown As Boolean
+        Dim bResult As Boolean
+        PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrint.PrintConsignReturnRequest(lRequestID, typConnection), bShown)
+
+        Assert.True(bResult)
+        Assert.True(bShown)
+        Assert.Equal(1, CInt(Scalar(typConnection, "SELECT [PrintCount] FROM [TMS_CNPickupRequest] WHERE [PrintedFlag] = 1")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnOnlinePickupRequestPrintsToPdfInItsOwnFormatWhenTheWebDefaultAsks()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        ProductTests.AddPreference(typConnection, "WEB", "PRINT_ONLINE_PICKUP_REQUEST", clsYesNoVar.Yes(typConnection))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN0001')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        ' Only the pickup request's format is set up, so a PDF comes only from it.
+        AddFormat(typConnection, "Online_Pickup_Request", "Pickup %Consignment_Number%", "SELECT [Consignment_Number] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsConsignmentPrint.PrintOnline_Pickup_RequestToPDF(lConsignmentID, sFolder, "CN0001.pdf", typConnection))
+
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "CN0001.pdf"), 0, 4))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AWebConsignmentPreviewsItsOriginalAndCopy()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference]) VALUES ('CN0001', 'PO77')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        For Each sName As String In {"webconsignment", "webconsignmentcopy"}
+            AddFormat(typConnection, sName, sName & " %Consignment_Number%", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
+        Next
+        Dim bShown As Boolean
+        Dim bResult As Boolean
+        PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrintWeb.PrintConsignment(lConsignmentID, typConnection), bShown)
+
+        Assert.True(bResult)
+        Assert.True(bShown)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AWebQuotePreviewsItsLinesChargesAndTotals()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN0001', 'PO77', '2027-01-06')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebConsignment_Quote", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Quote %Consignment_Number% for %HeaderChargeTo%: %Reference1% %Items1% | %Reference2% | %ExtraCharges.Description1% %ExtraCharges.Total1% | total %Consignment.Total% page %PageNo%</LABEL></REPORT>",
+            .SQL_Statement = "<|START|=Consignment>SELECT C.[Consignment_Number], C.[Consignment_Date], 'Acme' AS HeaderChargeTo, '' AS Instructions, '' AS HeaderSender, '' AS HeaderReceiver, '' AS SalesmanName, 100 AS Subtotal, 10 AS ExtraCharges, 11 AS Tax, 121 AS Total, C.[Consignment_Reference] AS Reference, 3 AS Items, 1 AS Pallets, '' AS CommodityCode, '' AS Description, 5 AS Weight, 1 AS Height, 1 AS Width, 1 AS Length, 1 AS Cubic FROM [TMS_Consignment] C WHERE C.[ID] = %connoteid%<|END|>" &
+                             "<|START|=CompanyInfo>SELECT 'Acme Logistics' AS CompanyInformation, '12 345' AS Company_ABN<|END|><|START|=LinesTotal>SELECT 5 AS TotalWeight, 1 AS TotalCubic<|END|><|START|=ExtraCharges>SELECT 'Tailgate' AS Description, 10 AS Total<|END|>"}, typConnection))
+        Dim bShown As Boolean
+        Dim bResult As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrintWeb.PrintWebQuote(lConsignmentID, typConnection), bShown)
+
+        Assert.True(bResult)
+        Assert.True(bShown)
+        Assert.Matches("Quote CN0001 for Acme: PO77 3 \|  \| Tailgate \S*10\.00 \| total \S*121\.00 page 1 / 1", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DriverAndSubcontractorPaymentsPrintToPdfAsRecipientCreatedInvoices()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddFormat(typConnection, "FMS_RecipientCreatedInvoice", "RCTI %Payment%", "SELECT 'D' || '%DriverPaymtID%' || 'S' || '%SubcontractorPaymentID%' AS Payment")
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsDriverPaymt.PrintPaymentToPDF(7, sFolder & "D7.pdf", typConnection))
+        Assert.True(clsSubcontractorPayment.PrintPaymentToPDF(8, sFolder & "S8.pdf", typConnection))
+
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "D7.pdf"), 0, 4))
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "S8.pdf"), 0, 4))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AStockMovementPreviewsItsLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [StockMovement] ([StockMovementNo], [StockMovementDate], [FromWarehouseID], [ToWarehouseID], [Reference]) VALUES ('SM0001', '2027-01-06', @WarehouseID, @WarehouseID, 'Tidy')", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
+            Dim lMovementID As Long = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [StockMovementLine] ([StockMovementID], [ProductID], [UOMID], [TransferQty], [SOHQuantity]) VALUES (@MovementID, @ProductID, @UOMID, 4, 10)", New Hashtable From {{"@MovementID", lMovementID}, {"@ProductID", lIDs(3)}, {"@UOMID", lIDs(4)}}))
+            For Each sSection As String() In {({"DocumentHeader-Transfer", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Movement %MovementNo% %Reference% from %FromWHCode%</LABEL>", "20"}),
+                                              ({"LineDetail-Transfer", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""190"" HEIGHT=""6"">Line %ProductCode% %TfrQty% %UOMCode%</LABEL>", "6"}),
+                                              ({"DocumentFooter-Transfer", "</REPORT>", "10"})}
+                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES ('STOCK_MOVEMENT_PRINT_FORMAT', @Code, @Code, @Layout, @Height, 297, GETDATE())",
+                                     New Hashtable From {{"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}}))
+            Next
+            Dim bShown As Boolean
+            Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsStockMovementPrint.PrintStockMovement(lMovementID, False, typConnection), bShown)
+
+            Assert.True(bShown)
+            Assert.Contains("Movement SM0001 Tidy from WH4", sMarkup)
+            Assert.Matches("Line NUT 4(\.0+)? EACH", sMarkup)
+        End With
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentLabelsSentToAPrinterMeetOnlyTheMissingPrinter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerReference]) VALUES ('CN0001', 'PO77', 'C9')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        AddFormat(typConnection, "Consignment_Label", "%Consignment_Number% %CustomerReference%",
+                  "SELECT [Consignment_Number], [Consignment_Reference], [CustomerReference] FROM [TMS_Consignment] WHERE [ID] = %CONNOTEID%")
+        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
+
+        Assert.True(clsConsignmentLabel.PrintToPrinter(lConsignmentID, New Drawing.Printing.PrinterSettings, typConnection, 1))
+
+        ' The labels were laid out; the device is all that failed (this machine has no printer).
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory()
+        Assert.Single(Text.RegularExpressions.Regex.Matches(sHistory, "^\d{4}-\d\d-\d\d ", Text.RegularExpressions.RegexOptions.Multiline))
+        Assert.Contains("PrintLabel: No printers are installed.", sHistory)
+    End Sub
+
+    <Fact>
+    Public Sub AStockLabelPreviewsItsProductAndBatch()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [Serial_Batch] = 'LOT7'"))
+        Dim lBatchBinID As Long = CLng(Scalar(typConnection, "SELECT [ID] FROM [WMS_ProdWHBatchBin]"))
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "prod_receiptlabels_alt", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %ProductDesc% batch %Batch% use by %UseByDate%</LABEL></REPORT>"}, typConnection))
+        Dim bShown As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsStockOrderReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection), bShown)
+
+        Assert.True(bShown)
+        Assert.Contains("NUT Nut batch LOT7 use by ....", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RecordLabelsSentToAPrinterAreLaidOutAndMeetOnlyTheMissingPrinter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddFormat(typConnection, "RMS_Barcode_Label", "Record %BarCode%", "SELECT 1 AS One")
+        ' The suite's callers keep printing failures from message boxes while messages are suppressed.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Print_Preview.PrintPreview.ErrorException = Nothing
+
+        ' The default printer: under Mono, naming a printer on a machine that has none already fails in PrinterSettings.
+        clsRMS_Records.PrintLabels(New Dictionary(Of Long, String) From {{1, "R0001"}, {2, "R0002"}}, 2, "", New Hashtable, Nothing, typConnection)
+
+        ' The job hands the device's failure to no one: it stays in PrintPreview.ErrorException.
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AManualTransportInvoicePreviewsAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
+        Dim lInvoiceID As Long = dbc.Identity
+        AddFormat(typConnection, "TMS_ManualInvoice", "Invoice %InvoiceNo%", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%")
+        Dim bShown As Boolean
+        PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Manual(lInvoiceID, typConnection), bShown)
+
+        Assert.True(bShown)
+        Assert.Equal(1, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABatchOfManualTransportInvoicesGoesToThePrinterChosenAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim dicInvoices As New Dictionary(Of Long, String)
+        For Each sInvoiceNo As String In {"INV0001", "INV0002"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES (@No, 0)", New Hashtable From {{"@No", sInvoiceNo}}))
+            dicInvoices.Add(dbc.Identity, sInvoiceNo)
+        Next
+        AddFormat(typConnection, "TMS_ManualInvoice", "Invoice %InvoiceNo%", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%")
+        ' The suite's callers keep printing failures from message boxes while messages are suppressed.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Dim bShown As Boolean
+        ' The printer is chosen in the print dialog (answered OK).
+        PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintBatchManualInvoice(dicInvoices, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection), bShown)
+
+        Assert.Equal(2, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1")))
+        ' The invoices were laid out; the device is all that failed (this machine has no printer), and the job hands that on to no one.
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Adds a transport invoice layout: its title, a summary with the consignment's notes, the remittance part.</summary>
+    Private Shared Sub AddInvoiceLayout(typConnection As clsConnectionVars, sFormat As String, sTitle As String, dteUpdated As Date)
+        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">" & sTitle & " %InvoiceNo%</LABEL>", "20"}),
+                                          ({"SummaryDetails", "<LABEL X=""10"" Y=""100"" WIDTH=""190"" HEIGHT=""6"">Notes %CRMNotes% total %TotalAmount%</LABEL>", "20"}),
+                                          ({"RemittanceDetails", "<LABEL X=""10"" Y=""200"" WIDTH=""190"" HEIGHT=""6"">Remit %InvoiceNo%</LABEL>", "20"}),
+                                          ({"DocumentFooter", "</REPORT>", "10"})}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES (@Format, @Code, @Code, @Layout, @Height, @Updated)",
+                                    New Hashtable From {{"@Format", sFormat}, {"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}, {"@Updated", dteUpdated}}))
+        Next
+    End Sub
+
+    ''' <summary>A saved invoice of one consignment, which has two notes (a line framed in asterisks is not printed). Returns the invoice's ID.</summary>
+    Private Shared Function SavedTransportInvoice(typConnection As clsConnectionVars) As Long
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
+        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN0001', 'PO77', '', '', '', '')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [CRM_Notes] ([DocReferenceID], [Detail]) VALUES (@ID, '**** system ****'), (@ID, 'Call before delivery')", New Hashtable From {{"@ID", lConsignmentID}}))
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustName = "Acme Stores", .DateField1 = #1/6/2027#, .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110, .ExchangeRate = 1}
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 110, .LineID = 1, .NumField1 = lConsignmentID, .TextField1 = "CN0001"}}
+        typInvoice.InvoiceDistributions = {}
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Return typInvoice.ID
+    End Function
+
+    <Fact>
+    Public Sub ADetailedTransportInvoicePreviewsItsConsignmentNotesAndRemittance()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoiceID As Long = SavedTransportInvoice(typConnection)
+        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT_DETAIL", "Invoice", Now)
+        Dim bShown As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lInvoiceID, typConnection), bShown)
+
+        Assert.True(bShown)
+        Assert.Contains("Invoice INV0001", sMarkup)
+        Assert.Matches("Notes Call before delivery\s+total \S*110\.00", sMarkup)
+        Assert.Contains("Remit INV0001", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoicePreviewedAfterADetailedOneTakesItsOwnLayout()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoiceID As Long = SavedTransportInvoice(typConnection)
+        ' The plain layout is older than the detailed one, which is kept (shared) once read.
+        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT", "Tax invoice", #1/1/2026#)
+        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT_DETAIL", "Detailed invoice", Now)
+        Dim bShown As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub()
+                                                                 clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lInvoiceID, typConnection)
+                                                                 clsTMSInvoicePrint_Detail.PrintInvoice(lInvoiceID, typConnection)
+                                                             End Sub, bShown)
+
+        Assert.Matches("(?s)^[^<]*<REPORT.*Detailed invoice INV0001.*</REPORT>\s*<REPORT.*Tax invoice INV0001", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The application server as the third-party invoice print meets it: it holds one file at a path named with Windows separators.</summary>
+    Private Class InvoiceDocumentServer
+        Implements SystemPublicInterface.iPublicInterface
+        Public ReadOnly Asked As New List(Of String)
+        Public Function GetFile(sPath As String) As SystemPublicInterface.cls_FileStructure Implements SystemPublicInterface.iPublicInterface.GetFile
+            Asked.Add(sPath)
+            If sPath <> "D:\ConInv\CN0001\INV77.png" Then Return New SystemPublicInterface.cls_FileStructure
+            Return New SystemPublicInterface.cls_FileStructure With {.Filename = "INV77.png", .FileContent = {1, 2, 3}}
+        End Function
+        Public Function SaveFile(typFile As SystemPublicInterface.cls_FileStructure) As Boolean Implements SystemPublicInterface.iPublicInterface.SaveFile
+            Return False
+        End Function
+        Public Function DeleteFile(sPath As String) As Boolean Implements SystemPublicInterface.iPublicInterface.DeleteFile
+            Return False
+        End Function
+        Public Function GetDocumentStorage(lDocStorageID As Long, lUserID As Long, sDatabaseCode As String) As SystemPublicInterface.cls_FileStructure Implements SystemPublicInterface.iPublicInterface.GetDocumentStorage
+            Return Nothing
+        End Function
+        Public Function GetErrorMessage() As String Implements SystemPublicInterface.iPublicInterface.GetErrorMessage
+            Return ""
+        End Function
+        Public Function IsOkClosePeriod(sDatabaseCode As String, sGLPeriod As String) As SystemPublicInterface.cls_IsOkToClosePeriod_Result Implements SystemPublicInterface.iPublicInterface.IsOkClosePeriod
+            Return Nothing
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub AThirdPartyInvoiceIsFetchedFromTheServerForThePrinterAndItsCopyRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [DirectoryConfig] ([DirectoryTypeID], [DirectoryPath]) SELECT [ID], 'D:\ConInv' FROM [Param] WHERE [Param] = 'DIRECTORY_TYPE' AND [Code] = 'CN_INVOICE_DOCUMENT'"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [ConsignmentInvoiceDocument] ([Reference], [Filename], [ConsignmentID], [FolderName]) VALUES ('INV77', 'INV77.png', 5, 'CN0001')"))
+        Dim clsServer As New InvoiceDocumentServer
+        typConnection.chlHandler.ServerInterface = clsServer
+        ' The local copy goes to the user's TMP folder, which Windows always names.
+        If Environment.GetEnvironmentVariable("TMP") Is Nothing Then Environment.SetEnvironmentVariable("TMP", Path.GetTempPath())
+
+        Assert.True(clsTMS_ThirdPartyInvoice.PrintInvoice(5, New Drawing.Printing.PrinterSettings, typConnection))
+
+        Assert.Equal({"D:\ConInv\CN0001\INV77.png"}, clsServer.Asked)
+        Assert.False(File.Exists(Path.Combine(Environment.GetEnvironmentVariable("TMP"), "INV77.png")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APalletLoadsDespatchDocketsGoToThePrinterOnceAnOrderAndAreCounted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PalletLoad] ([LoadNo]) VALUES ('PL0001')"))
+        Dim lLoadID As Long = dbc.Identity
+        ' Two orders: the first with two lines on the load, the second with one.
+        For Each sOrderNo As String In {"SO0001", "SO0002"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo]) VALUES (@No)", New Hashtable From {{"@No", sOrderNo}}))
+            Dim lOrderID As Long = dbc.Identity
+            For iLine As Integer = If(sOrderNo = "SO0001", 1, 2) To 2
+                Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID]) VALUES (@ID)", New Hashtable From {{"@ID", lOrderID}}))
+                Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PalletLoadLine] ([PalletLoadID], [SalesOrderLineID]) VALUES (@LoadID, @LineID)", New Hashtable From {{"@LoadID", lLoadID}, {"@LineID", dbc.Identity}}))
+            Next
+        Next
+        AddFormat(typConnection, clsSalesOrderPickSlip.DespatchDocketFormat, "Docket %OrderNo%", "SELECT [OrderNo] FROM [SalesOrder] WHERE [ID] = %SalesOrderID%")
+        ' The suite's callers keep printing failures from message boxes while messages are suppressed.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Print_Preview.PrintPreview.ErrorException = Nothing
+
+        clsPalletLoad.PrintDespatchDockets(lLoadID, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection)
+
+        Assert.Equal(2, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [SalesOrder] WHERE [DespatchDockedPrinted] = 1")))
+        ' The dockets were laid out; the device is all that failed (this machine has no printer), and the job hands that on to no one.
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>An entered card for 200 of paint by its formula (resin and solvent), with the pick job layout; returns the card's ID.</summary>
+    Private Shared Function EnteredPaintBatchCard(typConnection As clsConnectionVars) As Long
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
+        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "")
+        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
+        Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, FormulaTests.SeedProduct(typConnection, "SOLVENT"), 0D)
+        ' Products are stored in their stock unit (the slip splits stock into storage units).
+        Assert.True(dbc.ExecSQL("UPDATE [Product] SET [Storage_UOMID] = [SOH_UOMID]"))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .FormulaID = typFormula.ID, .FormulaQty = 200, .UOMID = CLng(Scalar(typConnection, "SELECT [SOH_UOMID] FROM [Product] WHERE [Code] = 'PAINT'")),
+                                                   .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)), .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .ScheduledEndDate = #1/6/2027 4:00:00 PM#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
+        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Pick %PickNo% %ProductCode%</LABEL>", "20"}),
+                                          ({"LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""190"" HEIGHT=""6"">%Product% %Quantity%</LABEL>", "6"}),
+                                          ({"DocumentFooter", "</REPORT>", "10"})}
+            Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('BATCH_PICK_JOB_PRINTING_FORMAT', @Code, @Code, @Layout, @Height, GETDATE())",
+                                    New Hashtable From {{"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}}))
+        Next
+        ' The suite's callers keep printing failures from message boxes while messages are suppressed.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Return typCard.ID
+    End Function
+
+    <Fact>
+    Public Sub BatchCardPickSlipsGoToThePrinterAndPutTheCardsInProgress()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCardID As Long = EnteredPaintBatchCard(typConnection)
+
+        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {lCardID}, True, typConnection, New Drawing.Printing.PrinterSettings))
+
+        Assert.Equal(CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection)), CLng(Scalar(typConnection, "SELECT [StatusID] FROM [FML_BatchCard]")))
+        ' The slips were laid out; the device is all that failed (this machine has no printer), and the job hands that on to no one.
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BatchCardsPickJobsAreMadeAndGoToThePrinter()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCardID As Long = EnteredPaintBatchCard(typConnection)
+
+        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {lCardID}, False, typConnection, New Drawing.Printing.PrinterSettings))
+
+        ' One pick job for the card, picking its resin and solvent.
+        Assert.Equal(2, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FML_BatchPickJobLine] L INNER JOIN [FML_BatchPickJob] J ON J.[ID] = L.[BatchPickJobID] WHERE J.[BatchCardID] = " & lCardID)))
+        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
+        Print_Preview.PrintPreview.ErrorException = Nothing
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
