@@ -1,0 +1,114 @@
+Imports DBConnector
+Imports System.Windows.Forms
+
+''' <summary>Manufacturing jobs of round 6, continued: a formula's wastage and tree, on the stand-in database.</summary>
+Partial Public Class ManufacturingRoundSixTests
+
+    ''' <summary>The lines of a saved formula as the formula screen reads them, keyed by their IDs as its tree keeps them.</summary>
+    Private Shared Function FormulaLinesByID(typConnection As clsConnectionVars, lFormulaID As Long) As Hashtable
+        Dim hstLines As New Hashtable
+        For Each typLine As cls_FML_FormulaLine In clsFormula.GetFormulaData(lFormulaID, 0, 0, typConnection)
+            hstLines(typLine.ID) = typLine
+        Next
+        Return hstLines
+    End Function
+
+    <Fact>
+    Public Sub FormulaWastageKeepsTheSavedRowAndAddsTheOtherLineAtTheDefault()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
+        Dim lFormulaID As Long = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 5D).ID
+        ' The screen holds the formula with its one product, paint, chosen.
+        Dim typFormula As cls_FML_Formula = clsFormula.GetFML_Formula(lFormulaID, typConnection)
+        typFormula.ProductID = lPaint
+        typFormula.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lPaint, .IsDefault = 1})
+        Dim dtvWastage As DataView = clsFML_Wastage.GetFML_WastageLinesForFormula(lFormulaID, typConnection)
+
+        clsFormula.EnsureAllProductsAreInWastage(typFormula, FormulaLinesByID(typConnection, lFormulaID), dtvWastage, typConnection, 2D)
+
+        ' The resin keeps its saved 5 per cent; the solvent comes in at the default 2, not yet saved.
+        Assert.Equal({"RESIN 5 " & lPaint, "SOLVENT 2 " & lPaint}, dtvWastage.Cast(Of DataRowView).Select(Function(r) clsProduct.GetProduct(typConnection, CLng(r("ProductID"))).Code & " " & CDec(r("Wastage")).ToString("0") & " " & r("FinishedProductID").ToString).OrderBy(Function(s) s).ToArray)
+        Assert.Equal(-1L, CLng(dtvWastage.Cast(Of DataRowView).Single(Function(r) CLng(r("ProductID")) = lSolvent)("ID")))
+        Assert.Equal({lResin & " 5", lSolvent & " 2"}, typFormula.FormulaWastage.Select(Function(w) w.ProductID & " " & w.Wastage.ToString("0")).OrderBy(Function(s) s).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProcedureWastageHasARowForEachLineAndFinishedProduct()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
+        Dim lGloss As Long = FormulaTests.SeedProduct(typConnection, "GLOSS")
+        Dim lFormulaID As Long = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 5D).ID
+        ' The procedure makes paint and gloss from the formula.
+        Dim dtProducts As New DataTable
+        dtProducts.Columns.Add("ProductID", GetType(Long))
+        dtProducts.Rows.Add(lPaint)
+        dtProducts.Rows.Add(lGloss)
+
+        Dim dtvWastage As DataView = clsProcedure.PopulateWastageDataView(FormulaLinesByID(typConnection, lFormulaID), lFormulaID, New DataView(dtProducts), typConnection, 1D)
+
+        ' Its ingredient rows: the saved resin row of paint, the others at the default.
+        Assert.Equal({"GLOSS RESIN 1", "GLOSS SOLVENT 1", "PAINT RESIN 5", "PAINT SOLVENT 1"},
+                     dtvWastage.Cast(Of DataRowView).Where(Function(r) CLng(r("ProductID")) > 0).Select(Function(r) clsProduct.GetProduct(typConnection, CLng(r("FinishedProductID"))).Code & " " & clsProduct.GetProduct(typConnection, CLng(r("ProductID"))).Code & " " & CDec(r("Wastage")).ToString("0")).OrderBy(Function(s) s).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FormulaTreeShowsItsMixWithItsLinesAndThePackagingOfTheProduct()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lTin As Long = FormulaTests.SeedProduct(typConnection, "TIN")
+        Dim lKG As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lPaint).Tables(0).Rows(0)(0))
+        ' 100 of paint: 60 resin in one mix, packed in a tin.
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .MixHeading = YesNoType.Yes, .MixName = "Mix"})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lResin, .Quantity = 60, .UOMID = lKG})
+        typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 3, .SortingPosition = 3, .ProductID = lTin, .ParentProductID = lPaint, .Quantity = 1, .UOMID = lKG, .IsPackaging = YesNoType.Yes})
+        typFormula.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lPaint, .IsDefault = 1})
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+        Dim lstLines As List(Of cls_FML_FormulaLine) = clsFormula.GetFormulaData(typFormula.ID, 0, 0, typConnection)
+        Dim hstNodes As New Hashtable
+
+        Using trvFormula As New TreeView
+            clsFormula.LoadNodesToForm(trvFormula, lstLines, hstNodes, lKG, "KG", AdvancedTextBox.DisplayMode.CodeAndDescription, typConnection)
+            clsFormula.LoadPackagingLines(trvFormula, lstLines, lPaint, hstNodes, AdvancedTextBox.DisplayMode.CodeAndDescription, typConnection)
+            Dim ndeMix As TreeNode = Assert.Single(trvFormula.Nodes.Cast(Of TreeNode))
+            Assert.Equal("Mix", ndeMix.Text)
+            Assert.Equal("[RESIN] RESIN  (60 KG)", ndeMix.Nodes(0).Text)
+            ' The packaging node (-1) under the mix holds the tin.
+            Assert.Equal(-1L, CLng(ndeMix.Nodes(1).Tag))
+            Assert.Equal("[TIN] TIN  (1 KG)", Assert.Single(ndeMix.Nodes(1).Nodes.Cast(Of TreeNode)).Text)
+
+            ' Shown by description, the lines lose their codes.
+            clsFormula.RefreshTreeText(trvFormula, lKG, "KG", hstNodes, AdvancedTextBox.DisplayMode.DescriptionOnly, typConnection)
+            Assert.Equal("RESIN  (60 KG)", ndeMix.Nodes(0).Text)
+            Assert.Equal("TIN  (1 KG)", ndeMix.Nodes(1).Nodes(0).Text)
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TreeDisplayButtonsFollowTheUsersPreference()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Formulas show descriptions (1) and bills of materials codes with descriptions (2).
+        Dim lDescID As Long = TestDatabase.AddParam(typConnection, "DEF_DISPLAY_IN_TREE", "DESC", 1)
+        Dim lBothID As Long = TestDatabase.AddParam(typConnection, "DEF_DISPLAY_IN_TREE", "BOTH", 2)
+        clsParamVar.Reset(typConnection, "DEF_DISPLAY_IN_TREE")
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "FORMULA", 0)
+        clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
+        For Each oPreference In {New With {.Field = "DESCRIPTION_IN_TREE", .ID = lDescID}, New With {.Field = "DESCRIPTION_IN_TREE_MANUFACTURING", .ID = lBothID}}
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', @p0, @p0, @p1, 1)", oPreference.Field, lGroupID)
+            Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = oPreference.Field, .DefaultID = oPreference.ID}, typConnection))
+        Next
+        Dim typPreferences As New clsDefaultValueVar(typConnection, "FORMULA")
+
+        Using rdoCode As New RadioButton, rdoDesc As New RadioButton, rdoBoth As New RadioButton
+            clsFormula.SetTreeDisplayRadioButtons(rdoCode, rdoDesc, rdoBoth, typPreferences, typConnection)
+            Assert.Equal({False, True, False}, {rdoCode.Checked, rdoDesc.Checked, rdoBoth.Checked})
+            rdoDesc.Checked = False
+            clsBOM.SetTreeDisplayRadioButtons(rdoCode, rdoDesc, rdoBoth, typConnection, typPreferences)
+            Assert.Equal(AdvancedTextBox.DisplayMode.CodeAndDescription, clsBOM.GetDisplayMode(rdoCode, rdoDesc, rdoBoth, typConnection))
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
