@@ -87,19 +87,21 @@ Partial Public Class ManufacturingRoundSixTests
     End Sub
 
     <Fact>
-    Public Sub TreeDisplayButtonsFollowTheUsersPreference()
+    Public Sub ScreenPreferencesSetTheTreeDisplayButtonsAndHideTheDrawing()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        ' Formulas show descriptions (1) and bills of materials codes with descriptions (2).
+        ' Formula trees show descriptions (1) and bill of materials trees codes with descriptions (2).
         Dim lDescID As Long = TestDatabase.AddParam(typConnection, "DEF_DISPLAY_IN_TREE", "DESC", 1)
         Dim lBothID As Long = TestDatabase.AddParam(typConnection, "DEF_DISPLAY_IN_TREE", "BOTH", 2)
         clsParamVar.Reset(typConnection, "DEF_DISPLAY_IN_TREE")
-        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "FORMULA", 0)
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "BOM", 0)
         clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
-        For Each oPreference In {New With {.Field = "DESCRIPTION_IN_TREE", .ID = lDescID}, New With {.Field = "DESCRIPTION_IN_TREE_MANUFACTURING", .ID = lBothID}}
+        ' The drawing is hidden in favour of document storage.
+        For Each oPreference In {New With {.Field = "DESCRIPTION_IN_TREE", .ID = lDescID, .Hide = YesNoType.No}, New With {.Field = "DESCRIPTION_IN_TREE_MANUFACTURING", .ID = lBothID, .Hide = YesNoType.No},
+                                 New With {.Field = "HIDE_BOM_DRAWING", .ID = 0L, .Hide = YesNoType.Yes}}
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', @p0, @p0, @p1, 1)", oPreference.Field, lGroupID)
-            Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = oPreference.Field, .DefaultID = oPreference.ID}, typConnection))
+            Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = oPreference.Field, .DefaultID = oPreference.ID, .Hide = oPreference.Hide}, typConnection))
         Next
-        Dim typPreferences As New clsDefaultValueVar(typConnection, "FORMULA")
+        Dim typPreferences As New clsDefaultValueVar(typConnection, "BOM")
 
         Using rdoCode As New RadioButton, rdoDesc As New RadioButton, rdoBoth As New RadioButton
             clsFormula.SetTreeDisplayRadioButtons(rdoCode, rdoDesc, rdoBoth, typPreferences, typConnection)
@@ -107,6 +109,38 @@ Partial Public Class ManufacturingRoundSixTests
             rdoDesc.Checked = False
             clsBOM.SetTreeDisplayRadioButtons(rdoCode, rdoDesc, rdoBoth, typConnection, typPreferences)
             Assert.Equal(AdvancedTextBox.DisplayMode.CodeAndDescription, clsBOM.GetDisplayMode(rdoCode, rdoDesc, rdoBoth, typConnection))
+        End Using
+        Using pnlDrawing As New Panel, pnlDocuments As New Panel
+            clsBOM.ShowOrHideBOMDrawingPanel(pnlDrawing, pnlDocuments, typConnection)
+            Assert.Equal({False, True}, {pnlDrawing.Visible, pnlDocuments.Visible})
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub WorkBillOfMaterialsTreeIsRecountedForThreeTables()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = FormulaTests.SeedProduct(typConnection, "TABLE"), lLeg As Long = FormulaTests.SeedProduct(typConnection, "LEG")
+        Dim typBOM As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True},
+                            New cls_MFG_BOMProcess With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lLeg, .Quantity = 4, ._IsNew = True,
+                                                         .UOMID = CLng(typConnection.dbcConnector.GetDataSet("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lLeg).Tables(0).Rows(0)(0))}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        ' The screen's tree: the BOM's top row with the legs under it, each node tagged with its row's ID.
+        Dim typProcesses() As cls_MFG_BOMProcess = clsBOM.GetMFG_BOM(" WHERE [MFG_BOM].[ID] = " & typBOM.ID, False, typConnection).Processes
+        Dim hstNodes As New Hashtable From {{typProcesses(0).ID, typProcesses(0)}, {typProcesses(1).ID, typProcesses(1)}}
+
+        Using trvBOM As New TreeView
+            Dim ndeTop As New TreeNode With {.Tag = typProcesses(0).ID}
+            ndeTop.Nodes.Add(New TreeNode With {.Tag = typProcesses(1).ID})
+            trvBOM.Nodes.Add(ndeTop)
+            clsBOM.RefreshChildNodes(trvBOM, hstNodes, AdvancedTextBox.DisplayMode.CodeAndDescription, typConnection)
+            Assert.Equal("[LEG] LEG  (4.00 KG)", trvBOM.Nodes(0).Nodes(0).Text)
+
+            ' Made three times over, the legs' stock quantity and text follow.
+            clsBOM.RefreshChildNodes(trvBOM.Nodes(0), 3, hstNodes, AdvancedTextBox.DisplayMode.CodeOnly, typConnection, True)
+            Assert.Equal("LEG  (4.00 KG) x 3.00", trvBOM.Nodes(0).Nodes(0).Text)
+            Assert.Equal(12D, typProcesses(1).SOHQuantity)
         End Using
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
