@@ -145,4 +145,65 @@ Partial Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>The calling program's main window as a lookup box asks it for a listing: the listing answers with the row the user picks (0 for none).</summary>
+    Public Class PickingHost
+        Public PickedID As Long
+        Public ReadOnly MenuKeys As New List(Of String)
+        Public Function GetMenuForm(ByVal sMenuKey As String, ByVal bModal As Boolean) As Object
+            MenuKeys.Add(sMenuKey)
+            Return New PickingListing With {.ID = PickedID}
+        End Function
+    End Class
+
+    ''' <summary>A listing whose user has already picked ID; with none picked it is shown and closed.</summary>
+    Public Class PickingListing
+        Public ReadOnly dgListing As New ICSGrid.XtraDBGrid
+        Public Property SearchText As String
+        Public Property ExactMatch As Boolean
+        Public Property ID As Long
+        Public Sub ListData()
+        End Sub
+        Public Function ShowDialog(owner As IWin32Window) As DialogResult
+            Return DialogResult.Cancel
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub WorkCentrePickedForAFormulaRowFillsTheRowAndIsListedFromTheGrid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim lFormulaID As Long = MasterBatchTests.NewMasterBatch(typConnection, lResin).BatchLines(0).FormulaID
+        Dim lFMWorkCentreID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_FMWorkCentre]").Tables(0).Rows(0)(0))
+        ' The master batch screen's row for the card's formula, no work centre chosen yet.
+        Dim dtCentres As New DataTable
+        For Each sColumn As String In {"FormulaID", "FMWorkCentreID", "WorkCentreID", "MinQuantity", "MaxQuantity", "DefaultQuantity"}
+            dtCentres.Columns.Add(sColumn, GetType(Decimal))
+        Next
+        For Each sColumn As String In {"WorkCentreCode", "WorkCentreDesc", "DefaultDesc"}
+            dtCentres.Columns.Add(sColumn, GetType(String))
+        Next
+        dtCentres.Rows.Add(lFormulaID, 0, 0, 0, 0, 0, "", "", "")
+        Dim objHost As New PickingHost With {.PickedID = lFMWorkCentreID}
+        typConnection.chlHandler.ApplicationObject = objHost
+
+        Using frmMaster As New Form, grdCentres As New ICSGrid.XtraDBGrid With {.DataSource = New DataView(dtCentres)}
+            frmMaster.Controls.Add(grdCentres)
+            frmMaster.Show()
+            Dim gdvCentres As ICSGrid.XtraDBGridView = CType(grdCentres.MainView, ICSGrid.XtraDBGridView)
+
+            clsFMWorkCentre.LoadFormWorkCentreDetails(gdvCentres, False, True, typConnection)
+
+            Assert.Equal({"mnuFMWorkCentre_Listbox"}, objHost.MenuKeys.ToArray)
+            Assert.Equal("MIX1 Mixing Yes", dtCentres.Rows(0)("WorkCentreCode").ToString & " " & dtCentres.Rows(0)("WorkCentreDesc").ToString & " " & dtCentres.Rows(0)("DefaultDesc").ToString)
+            Assert.Equal(lFMWorkCentreID, Assert.Single(clsFMWorkCentre.GetFMWCListFromGrid(gdvCentres, typConnection)).ID)
+            Assert.Equal("MIX1", clsFMWorkCentre.GetFMWCGridItem(lFormulaID, gdvCentres, typConnection)._WorkCentre.Code)
+
+            ' The user closes the listing without a pick: the row is emptied.
+            objHost.PickedID = 0
+            clsFMWorkCentre.LoadFormWorkCentreDetails(gdvCentres, True, True, typConnection)
+            Assert.Equal("0 ", CDec(dtCentres.Rows(0)("FMWorkCentreID")).ToString("0") & " " & dtCentres.Rows(0)("WorkCentreCode").ToString)
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
