@@ -206,4 +206,44 @@ Partial Public Class ManufacturingRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PropertyTypedIntoASetLineFillsItOnceAndAddsTheNextLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lViscosityID As Long = QATests.SaveMasterProperty(typConnection, "Viscosity", 1)
+        ' The property set screen's lines, as its grid holds them.
+        Dim dtLines As New DataTable
+        For Each oColumn In {New With {.Name = "ID", .Type = GetType(Long)}, New With {.Name = "LineNo", .Type = GetType(Integer)}, New With {.Name = "MasterPropertyID", .Type = GetType(Long)},
+                             New With {.Name = "ValueText", .Type = GetType(String)}, New With {.Name = "ValueNumber", .Type = GetType(Double)}, New With {.Name = "PropertyValueID", .Type = GetType(Long)},
+                             New With {.Name = "CategoryText", .Type = GetType(String)}, New With {.Name = "Property", .Type = GetType(String)}, New With {.Name = "Description", .Type = GetType(String)},
+                             New With {.Name = "DisplayOrder", .Type = GetType(Double)}}
+            dtLines.Columns.Add(oColumn.Name, oColumn.Type)
+        Next
+
+        Using frmSet As New Form, grdLines As New ICSGrid.XtraDBGrid With {.DataSource = New DataView(dtLines)}
+            frmSet.Controls.Add(grdLines)
+            frmSet.Show()
+            Dim gdvLines As ICSGrid.XtraDBGridView = CType(grdLines.MainView, ICSGrid.XtraDBGridView)
+            gdvLines.FocusedColumn = New DevExpress.XtraGrid.Columns.GridColumn With {.FieldName = "Property"}
+            clsQAMasterProperties.AddNewPropertyLine(gdvLines, typConnection)
+            dtLines.Rows(0)("Property") = "Viscosity"
+
+            clsQAMasterProperties.LoadPropertyDetails(gdvLines, False, typConnection)
+
+            Assert.Equal(lViscosityID & " Liquid Viscosity at 25C 1", dtLines.Rows(0)("MasterPropertyID").ToString & " " & dtLines.Rows(0)("CategoryText").ToString & " " & dtLines.Rows(0)("Description").ToString & " " & dtLines.Rows(0)("DisplayOrder").ToString)
+            Assert.Equal(2, CInt(dtLines.Rows(1)("LineNo")))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+            ' Typed again on the new line, the property is refused and the line stays blank.
+            gdvLines.FocusedRowHandle = 1
+            dtLines.Rows(1)("Property") = "Viscosity"
+            clsQAMasterProperties.LoadPropertyDetails(gdvLines, False, typConnection)
+            Assert.True(IsDBNull(dtLines.Rows(1)("MasterPropertyID")))
+            Assert.Equal(2, dtLines.Rows.Count)
+            ' A line of values is added to the grid as it stands.
+            clsQAMasterProperties.AddNewPropertyDataLine(gdvLines, New cls_QA_PropertyValueLine With {.ID = 9, .LineNo = 3, .MasterPropertyID = lViscosityID, .ValueNumber = 120, ._Property = "Viscosity"}, typConnection)
+            Assert.Equal("9 3 120 Viscosity", String.Join(" ", {"ID", "LineNo", "ValueNumber", "Property"}.Select(Function(c) dtLines.Rows(2)(c).ToString)))
+        End Using
+        Assert.Matches("^\S+ \S+ frmQA_PropertySet_4: Viscosity$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
