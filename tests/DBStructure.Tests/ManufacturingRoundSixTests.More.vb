@@ -70,11 +70,13 @@ Partial Public Class ManufacturingRoundSixTests
 
         Using trvFormula As New TreeView
             clsFormula.LoadNodesToForm(trvFormula, lstLines, hstNodes, lKG, "KG", AdvancedTextBox.DisplayMode.CodeAndDescription, typConnection)
+            clsFormula.AddPackagingLine(trvFormula, hstNodes, typConnection)
             clsFormula.LoadPackagingLines(trvFormula, lstLines, lPaint, hstNodes, AdvancedTextBox.DisplayMode.CodeAndDescription, typConnection)
             Dim ndeMix As TreeNode = Assert.Single(trvFormula.Nodes.Cast(Of TreeNode))
             Assert.Equal("Mix", ndeMix.Text)
             Assert.Equal("[RESIN] RESIN  (60 KG)", ndeMix.Nodes(0).Text)
-            ' The packaging node (-1) under the mix holds the tin.
+            ' The one packaging node (-1) under the mix holds the tin.
+            Assert.Equal(2, ndeMix.Nodes.Count)
             Assert.Equal(-1L, CLng(ndeMix.Nodes(1).Tag))
             Assert.Equal("[TIN] TIN  (1 KG)", Assert.Single(ndeMix.Nodes(1).Nodes.Cast(Of TreeNode)).Text)
 
