@@ -237,7 +237,7 @@ Public Class clsMasterBatch
                 Dim decNewQTY As Decimal = 0
                 bPassedEdits = False
                 If bMultiple Then
-                    Dim strUOM As String = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", SearchParam_Types.Code, typFML_MasterBatch.UOMID, SearchParam_SortByTypes.FlagField1)
+                    Dim strUOM As String = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", SearchParam_Types.ID, typFML_MasterBatch.UOMID, SearchParam_SortByTypes.Description)
                     For i = 0 To lstCapBreaches.Count - 1 'Iterate through each batchcard in the masterbatch
                         If sCapErrors <> "" Then
                             sCapErrors &= vbNewLine
@@ -271,7 +271,7 @@ Public Class clsMasterBatch
                         Dim iTotalBatchCards As Integer
                         Dim dHigher As Decimal
                         Dim dLower As Decimal
-                        strUOM = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", SearchParam_Types.Code, lstCapBreaches(i).ProductUOMID, SearchParam_SortByTypes.FlagField1)
+                        strUOM = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", SearchParam_Types.ID, lstCapBreaches(i).ProductUOMID, SearchParam_SortByTypes.Description)
                         Dim typProduct As cls_Product = clsProduct.GetProduct(typConnection, lstCapBreaches(i).ProductID, False, True)
                         If sCapErrors <> "" Then
                             sCapErrors &= vbNewLine

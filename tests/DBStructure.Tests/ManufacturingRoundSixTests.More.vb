@@ -283,10 +283,10 @@ Partial Public Class ManufacturingRoundSixTests
         End Try
 
         Assert.Equal(lBase & " 150", String.Join(";", lstForced.Select(Function(f) f.ProductID & " " & f.NewQTY.ToString("0"))))
-        ' The one message asked: 150 or 0 of base.
+        ' The one message asked: 150 or 0 kilograms of base.
         Dim sHistory As String = typConnection.chlHandler.GetMessageHistory()
         Assert.Equal(1, Text.RegularExpressions.Regex.Matches(sHistory, "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d ", Text.RegularExpressions.RegexOptions.Multiline).Count)
-        Assert.Contains("clsMasterBatch_13: BASE, 150.000, 0.000", sHistory)
+        Assert.True(sHistory.Contains("clsMasterBatch_13: BASE, 150.000, 0.000, KG"), sHistory)
     End Sub
 
 End Class
