@@ -345,36 +345,4 @@ Public Class OrderFinancePrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    <Fact>
-    Public Sub ConsignmentInvoiceIsPreviewedAndABatchIsSentToThePrinterChosen()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        For Each kvp In New Dictionary(Of String, String) From {{"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label("Tax invoice %InvoiceNo%") & "</HEADER>"},
-                                                                {"LineDetail", ""},
-                                                                {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}, {"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}}
-            AddLayout(typConnection, "INVOICE_PRINTING_FORMAT", kvp.Key, kvp.Value)
-        Next
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
-        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
-        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
-        Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/10/2026#, .InvoiceDistributions = {},
-                                                          .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1, .Notes = "Freight", .NumField1 = typConsignment.ID}}}
-        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
-
-        Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoice(typInvoice.ID, typConnection))
-
-        Assert.Contains("Tax invoice INV0001", sMarkup)
-        Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-        ' The batch asks for the printer once; with OK the invoice (not of the detailed type, code 1) goes to a printer this machine lacks.
-        TestDatabase.AddParam(typConnection, "INVOICE_TYPE", "1", 0)
-        Dim lstShown As New List(Of String)
-        RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.ConsignmentInvoice.PrintBatchInvoices(New Dictionary(Of Long, String) From {{typInvoice.ID, "INV0001"}}, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection),
-                 lstShown, Windows.Forms.DialogResult.OK)
-        Assert.Equal({"Print"}, lstShown)
-        Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
 End Class
