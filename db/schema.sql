@@ -14752,6 +14752,53 @@ CREATE TABLE [DeliveryChargeAccount] (
 GO
 
 -- ==== Printing and print layouts: tables, functions and stored statements ====
+-- services2: stored statement prnManifestPrintQuery (clsPrintManifest, %ManifestID%): a row a consignment line on the
+-- manifest (a line of each consignment put on whole, an item's line and its own measures for a consignment put on by item,
+-- which clsPrintManifest.ProcessCNItemLines adds up a line), with every column the manifest pages read from its rows: the
+-- manifest's header and footer fields, its depots, subcontractor, carrier, fleet and driver, and each line's consignment,
+-- sender/receiver, freight, measures, amount and DG flag ('DG' on a dangerous-goods line, else '').
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('prnManifestPrintQuery',
+    'SELECT M.[ID] AS [ManifestID], M.[ManifestNumber], M.[DateEntered], M.[EstStartDateTime], M.[EstFinishDateTime], M.[EstFinishDateTime] AS [ETA],
+        M.[SealNumber], M.[LoadedBy], M.[Note], M.[SubcontractorInvoiceRef], M.[SubcontractorCost], RH.[Code] AS [RouteCode],
+        FD.[Code] AS [FromDepotCode], FD.[Name] AS [FromDepotName], FA.[Address] AS [FromDepotAddress], FA.[Postcode] AS [FromDepotPostCode], FC.[Description] AS [FromDepotCountry],
+        TD.[Code] AS [ToDepotCode], TD.[Name] AS [ToDepotName], TA.[Address] AS [ToDepotAddress], TA.[Postcode] AS [ToDepotPostCode], TC.[Description] AS [ToDepotCountry],
+        SCR.[Name] AS [SubcontractorName], CCR.[Name] AS [CarrierName], F.[FleetNo] AS [Fleet], F.[FleetNo], F.[RegistrationNo] AS [Rego], DRV.[Name] AS [DriverName],
+        C.[ID] AS [ConsignmentID], CL.[ID] AS [ConsignmentLineID], ML.[CNItemLineID], I.[ItemNo],
+        C.[Consignment_Number], C.[Consignment_Reference], C.[Instructions] AS [Consignment_Instructions], CTR.[ContainerNo],
+        SND.[Code] AS [SenderCode], C.[SenderName], RCV.[Code] AS [ReceiverCode], C.[ReceiverName], RA.[Suburb],
+        FT.[Code] AS [FreightType], CL.[Description] AS [FreightDesc], D.[DebtorNo],
+        ISNULL(I.[Items], CL.[Items]) AS [Items], ISNULL(I.[Pallets], CL.[Pallets]) AS [Pallets], ISNULL(I.[PalletSpaces], CL.[PalletSpaces]) AS [PalletSpaces],
+        ISNULL(I.[Weight], CL.[Weight]) AS [Weight], ISNULL(I.[Cubic], CL.[Cubic]) AS [Cubic], CL.[LineTotal] AS [TotalAmount],
+        CASE WHEN CL.[DGFreightFlag] = 1 THEN ''DG'' ELSE '''' END AS [DGFlag]
+    FROM [TMS_Manifest] M
+    INNER JOIN [TMS_ManifestLine] ML ON ML.[ManifestID] = M.[ID]
+    INNER JOIN [TMS_Consignment] C ON C.[ID] = ML.[ConsignmentID]
+    LEFT JOIN [TMS_CNItemLine] I ON I.[ID] = ML.[CNItemLineID]
+    INNER JOIN [TMS_ConsignmentLine] CL ON CL.[ConsignmentID] = C.[ID] AND (ML.[CNItemLineID] = 0 OR CL.[ID] = I.[ConsignmentLineID])
+    LEFT JOIN [RouteHeader] RH ON RH.[ID] = M.[RouteCodeID]
+    LEFT JOIN [TMS_Depot] FD ON FD.[ID] = M.[FromDepotID]
+    LEFT JOIN [Address] FA ON FA.[ID] = FD.[AddressID]
+    LEFT JOIN [Param] FC ON FC.[ID] = FA.[CountryID]
+    LEFT JOIN [TMS_Depot] TD ON TD.[ID] = M.[ToDepotID]
+    LEFT JOIN [Address] TA ON TA.[ID] = TD.[AddressID]
+    LEFT JOIN [Param] TC ON TC.[ID] = TA.[CountryID]
+    LEFT JOIN [TMS_Subcontractor] SC ON SC.[ID] = M.[SubcontractorID]
+    LEFT JOIN [Creditor] SCR ON SCR.[ID] = SC.[CreditorID]
+    LEFT JOIN [TMS_Subcontractor] CA ON CA.[ID] = M.[CarrierID]
+    LEFT JOIN [Creditor] CCR ON CCR.[ID] = CA.[CreditorID]
+    LEFT JOIN [Fleet] F ON F.[ID] = M.[FleetID]
+    LEFT JOIN [TMS_Driver] DRV ON DRV.[ID] = M.[DriverID]
+    LEFT JOIN [TMS_Container] CTR ON CTR.[ID] = C.[ContainerID]
+    LEFT JOIN [SenderReceiver] SND ON SND.[ID] = C.[SenderID]
+    LEFT JOIN [SenderReceiver] RCV ON RCV.[ID] = C.[ReceiverID]
+    LEFT JOIN [Address] RA ON RA.[ID] = C.[ReceiverAddressID]
+    LEFT JOIN [Param] FT ON FT.[ID] = C.[FreightTypeID]
+    LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID]
+    WHERE M.[ID] = %ManifestID%
+    ORDER BY ML.[OrderPosition], ML.[ID], CL.[ID]',
+    '', 0, GETDATE(), 0, 0, 0, 0, 'A manifest''s consignment lines for its printout: %ManifestID% the manifest.', 'Manifest printout')
+GO
 
 -- ==== The shared classes (codes, files, SMS, employees, preferences, ...): tables, functions and stored statements ====
 -- Stored statement grdStockPutawayProduct (clsPutAwayLine.GetPutAwayLines): the product lines of a put-away (%PutAwayID%),

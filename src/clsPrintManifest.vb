@@ -251,7 +251,7 @@ Public Class clsPrintManifest
             _sSPAFormat = sSPAFormat
             ' manifest
             _typManifest = clsTMS_Manifest.GetTMS_Manifest(lManifestID, typConnection, False)
-            _eManifestStatus = CType(clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ManageParameters.ReturnTypes.Code, _typManifest.StatusID, ManageParameters.ReturnTypes.NumField1, False, False), e_ManifestStatus)
+            _eManifestStatus = CType(clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ManageParameters.ReturnTypes.ID, _typManifest.StatusID, ManageParameters.ReturnTypes.NumField1, False, False), e_ManifestStatus)
 
             ' get the print query from the clsGridInfo function
             sTemp = clsGridInfo.GetSQLStatement("WHERE [NAME] = 'prnManifestPrintQuery'", typConnection).SQL_Statement.Replace("%ManifestID%", lManifestID.ToString)
@@ -1042,7 +1042,7 @@ Public Class clsPrintManifest
             End If
 
             ' Only add DG document if option is not set to no
-            If Not (Val(_typManifestDefaults(typConnection).GetValue("MANIFEST_DG_DOCUMENT", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.No, ManageParameters.ReturnTypes.Code))) And bAnyDangerousGoods Then
+            If Not (Val(_typManifestDefaults(typConnection).GetValue("MANIFEST_DG_DOCUMENT", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.No, ManageParameters.ReturnTypes.ID))) And bAnyDangerousGoods Then
                 Dim iDGStartPage As Integer = _sPages.Length
                 ' InitDGDocument replaces _dtvView, so the barcode values above, which read the
                 ' manifest rows, must be taken before this call.

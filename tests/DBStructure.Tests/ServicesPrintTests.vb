@@ -7,7 +7,7 @@ Imports DBConnector
 Partial Public Class ServicesPrintTests
 
     ''' <summary>A connection with the company's details and a signed-in super user, who sees the page markup before the preview.</summary>
-    Private Shared Function ConnectAsSuperUser() As clsConnectionVars
+    Friend Shared Function ConnectAsSuperUser() As clsConnectionVars
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .ABN = "12 345 678 901",
@@ -22,7 +22,7 @@ Partial Public Class ServicesPrintTests
     ''' Runs actPrint, keeping the markup of each page shown before a preview and closing the previews; returns the markups
     ''' (one entry a preview that offered it) and the number of previews shown.
     ''' </summary>
-    Private Shared Function PreviewMarkups(actPrint As Action, ByRef iPreviews As Integer) As List(Of String)
+    Friend Shared Function PreviewMarkups(actPrint As Action, ByRef iPreviews As Integer) As List(Of String)
         Print_Preview.PrintPreview.ErrorException = Nothing
         Dim lstMarkup As New List(Of String)
         Dim iShown As Integer
@@ -50,7 +50,7 @@ Partial Public Class ServicesPrintTests
     End Function
 
     ''' <summary>Adds one section of a print format parameter (layout in TextField4, height in NumField1, page height in NumField2).</summary>
-    Private Shared Sub AddSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
+    Friend Shared Sub AddSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@Format, @Section, @Section, @Layout, @Height, @PageHeight, @Now)",
                                                        New Hashtable From {{"@Format", sFormat}, {"@Section", sSection}, {"@Layout", sLayout}, {"@Height", iHeight}, {"@PageHeight", iPageHeight}, {"@Now", Now}}))
     End Sub
