@@ -14799,6 +14799,36 @@ VALUES ('prnManifestPrintQuery',
     ORDER BY ML.[OrderPosition], ML.[ID], CL.[ID]',
     '', 0, GETDATE(), 0, 0, 0, 0, 'A manifest''s consignment lines for its printout: %ManifestID% the manifest.', 'Manifest printout')
 GO
+-- services2: stored statement prnManifestDGPrintQuery (clsPrintManifest.InitDGDocument, %ManifestID%): the manifest's
+-- dangerous-goods lines (DGFreightFlag set, the lines prnManifestPrintQuery flags 'DG'), a row a consignment line (an item's
+-- measures for a consignment put on by item), with every column the DG declaration pages read: the manifest's header fields,
+-- depots and subcontractor, and each line's UN number, shipping name, class, subclass, packing group, package type, counts,
+-- DG weight ('K' kilograms, 'L' litres), reference and consignment number. The printout sorts the rows by UN number.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('prnManifestDGPrintQuery',
+    'SELECT M.[ID] AS [ManifestID], M.[ManifestNumber], M.[DateEntered], M.[SealNumber], M.[LoadedBy], SCR.[Name] AS [SubcontractorName],
+        FD.[Name] AS [FromDepotName], FA.[Address] AS [FromDepotAddress], FA.[Postcode] AS [FromDepotPostCode], FC.[Description] AS [FromDepotCountry],
+        TD.[Name] AS [ToDepotName], TA.[Address] AS [ToDepotAddress], TA.[Postcode] AS [ToDepotPostCode], TC.[Description] AS [ToDepotCountry],
+        C.[ID] AS [ConsignmentID], CL.[ID] AS [ConsignmentLineID], C.[Consignment_Number], CL.[Reference], CL.[Description],
+        CL.[DGUNIDNumber], CL.[DGShippingDesc], CL.[DGClassID], CL.[DGSubClassID], CL.[DGPackGroupID],
+        ISNULL(I.[Items], CL.[Items]) AS [Items], ISNULL(I.[Pallets], CL.[Pallets]) AS [Pallets], ISNULL(I.[DGWeightValue], CL.[DGWeightValue]) AS [DGWeightValue], CL.[DGWeightType]
+    FROM [TMS_Manifest] M
+    INNER JOIN [TMS_ManifestLine] ML ON ML.[ManifestID] = M.[ID]
+    INNER JOIN [TMS_Consignment] C ON C.[ID] = ML.[ConsignmentID]
+    LEFT JOIN [TMS_CNItemLine] I ON I.[ID] = ML.[CNItemLineID]
+    INNER JOIN [TMS_ConsignmentLine] CL ON CL.[ConsignmentID] = C.[ID] AND (ML.[CNItemLineID] = 0 OR CL.[ID] = I.[ConsignmentLineID])
+    LEFT JOIN [TMS_Depot] FD ON FD.[ID] = M.[FromDepotID]
+    LEFT JOIN [Address] FA ON FA.[ID] = FD.[AddressID]
+    LEFT JOIN [Param] FC ON FC.[ID] = FA.[CountryID]
+    LEFT JOIN [TMS_Depot] TD ON TD.[ID] = M.[ToDepotID]
+    LEFT JOIN [Address] TA ON TA.[ID] = TD.[AddressID]
+    LEFT JOIN [Param] TC ON TC.[ID] = TA.[CountryID]
+    LEFT JOIN [TMS_Subcontractor] SC ON SC.[ID] = M.[SubcontractorID]
+    LEFT JOIN [Creditor] SCR ON SCR.[ID] = SC.[CreditorID]
+    WHERE M.[ID] = %ManifestID% AND CL.[DGFreightFlag] = 1
+    ORDER BY CL.[DGUNIDNumber], CL.[ID]',
+    '', 0, GETDATE(), 0, 0, 0, 0, 'A manifest''s dangerous-goods lines for its DG declaration: %ManifestID% the manifest.', 'Manifest DG declaration')
+GO
 
 -- ==== The shared classes (codes, files, SMS, employees, preferences, ...): tables, functions and stored statements ====
 -- Stored statement grdStockPutawayProduct (clsPutAwayLine.GetPutAwayLines): the product lines of a put-away (%PutAwayID%),

@@ -667,7 +667,7 @@ Public Class clsPrintManifest
                     stbReport.Replace("%ProperShippingDesc%", HttpUtility.HtmlEncode(.Item("DGShippingDesc").ToString))
                     If Not IsDBNull(.Item("DGClassID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_CLASS", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGClassID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamClass("DG_CLASS", CLng(.Item("DGClassID"))).Code
                         stbReport.Replace("%Class%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%Class%", HttpUtility.HtmlEncode(""))
@@ -675,7 +675,7 @@ Public Class clsPrintManifest
 
                     If Not IsDBNull(.Item("DGSubClassID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_SUBCLASS", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGSubClassID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamClass("DG_SUBCLASS", CLng(.Item("DGSubClassID"))).Code
                         stbReport.Replace("%SubRisk%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%SubRisk%", HttpUtility.HtmlEncode(""))
@@ -683,7 +683,7 @@ Public Class clsPrintManifest
 
                     If Not IsDBNull(.Item("DGPackGroupID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_PACKGROUP", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGPackGroupID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamClass("DG_PACKGROUP", CLng(.Item("DGPackGroupID"))).Code
                         stbReport.Replace("%PackagingGroup%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%PackagingGroup%", HttpUtility.HtmlEncode(""))
