@@ -251,7 +251,7 @@ Public Class clsPrintManifest
             _sSPAFormat = sSPAFormat
             ' manifest
             _typManifest = clsTMS_Manifest.GetTMS_Manifest(lManifestID, typConnection, False)
-            _eManifestStatus = CType(clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ManageParameters.ReturnTypes.Code, _typManifest.StatusID, ManageParameters.ReturnTypes.NumField1, False, False), e_ManifestStatus)
+            _eManifestStatus = CType(clsParamVar.GetValue(typConnection, "MANIFEST_STATUS", ManageParameters.ReturnTypes.ID, _typManifest.StatusID, ManageParameters.ReturnTypes.NumField1, False, False), e_ManifestStatus)
 
             ' get the print query from the clsGridInfo function
             sTemp = clsGridInfo.GetSQLStatement("WHERE [NAME] = 'prnManifestPrintQuery'", typConnection).SQL_Statement.Replace("%ManifestID%", lManifestID.ToString)
@@ -667,7 +667,7 @@ Public Class clsPrintManifest
                     stbReport.Replace("%ProperShippingDesc%", HttpUtility.HtmlEncode(.Item("DGShippingDesc").ToString))
                     If Not IsDBNull(.Item("DGClassID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_CLASS", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGClassID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamClass("DG_CLASS", CLng(.Item("DGClassID"))).Code
                         stbReport.Replace("%Class%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%Class%", HttpUtility.HtmlEncode(""))
@@ -675,7 +675,7 @@ Public Class clsPrintManifest
 
                     If Not IsDBNull(.Item("DGSubClassID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_SUBCLASS", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGSubClassID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamClass("DG_SUBCLASS", CLng(.Item("DGSubClassID"))).Code
                         stbReport.Replace("%SubRisk%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%SubRisk%", HttpUtility.HtmlEncode(""))
@@ -683,7 +683,7 @@ Public Class clsPrintManifest
 
                     If Not IsDBNull(.Item("DGPackGroupID")) Then
                         Dim sValue As String = ""
-                        sValue = typConnection.prmParameters.GetParamID("DG_PACKGROUP", ManageParameters.SearchParam_Types.ID, CStr(.Item("DGPackGroupID")), ManageParameters.SearchParam_SortByTypes.Code)
+                        sValue = typConnection.prmParameters.GetParamClass("DG_PACKGROUP", CLng(.Item("DGPackGroupID"))).Code
                         stbReport.Replace("%PackagingGroup%", HttpUtility.HtmlEncode(sValue))
                     Else
                         stbReport.Replace("%PackagingGroup%", HttpUtility.HtmlEncode(""))
@@ -1042,7 +1042,7 @@ Public Class clsPrintManifest
             End If
 
             ' Only add DG document if option is not set to no
-            If Not (Val(_typManifestDefaults(typConnection).GetValue("MANIFEST_DG_DOCUMENT", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.No, ManageParameters.ReturnTypes.Code))) And bAnyDangerousGoods Then
+            If Not (Val(_typManifestDefaults(typConnection).GetValue("MANIFEST_DG_DOCUMENT", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.No, ManageParameters.ReturnTypes.ID))) And bAnyDangerousGoods Then
                 Dim iDGStartPage As Integer = _sPages.Length
                 ' InitDGDocument replaces _dtvView, so the barcode values above, which read the
                 ' manifest rows, must be taken before this call.
