@@ -410,6 +410,7 @@ Public Class AreaPrintTests
     ''' <summary>An entered card for 200 of paint by its formula (resin and solvent), with the pick job layout; returns the card's ID.</summary>
     Private Shared Function EnteredPaintBatchCard(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        ManufacturingJobsTests.ForgetCachedLists(GetType(clsBatchCardStatusVar))
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
         TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "")

@@ -4,7 +4,7 @@ Imports DBConnector
 Public Class ManufacturingJobsTests
 
     ''' <summary>The Var classes keep their parameter list in a Shared view loaded from the first database a process uses; each test has a database of its own.</summary>
-    Private Shared Sub ForgetCachedLists(ParamArray arrTypes() As Type)
+    Friend Shared Sub ForgetCachedLists(ParamArray arrTypes() As Type)
         For Each typType As Type In arrTypes
             typType.GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         Next
