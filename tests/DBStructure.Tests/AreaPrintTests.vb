@@ -440,7 +440,7 @@ Public Class AreaPrintTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lCardID As Long = EnteredPaintBatchCard(typConnection)
 
-        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {lCardID}, True, typConnection, New Drawing.Printing.PrinterSettings))
+        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {lCardID}, True, typConnection, New Drawing.Printing.PrinterSettings), typConnection.chlHandler.GetMessageHistory())
 
         Assert.Equal(CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection)), CLng(Scalar(typConnection, "SELECT [StatusID] FROM [FML_BatchCard]")))
         ' The slips were laid out; the device is all that failed (this machine has no printer), and the job hands that on to no one.
@@ -454,7 +454,7 @@ Public Class AreaPrintTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lCardID As Long = EnteredPaintBatchCard(typConnection)
 
-        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {lCardID}, False, typConnection, New Drawing.Printing.PrinterSettings))
+        Assert.True(clsBatchPickJob.BulkPrintBatchPickJobs(New List(Of Long) From {lCardID}, False, typConnection, New Drawing.Printing.PrinterSettings), typConnection.chlHandler.GetMessageHistory())
 
         ' One pick job for the card, picking its resin and solvent.
         Assert.Equal(2, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FML_BatchPickJobLine] L INNER JOIN [FML_BatchPickJob] J ON J.[ID] = L.[BatchPickJobID] WHERE J.[BatchCardID] = " & lCardID)))
