@@ -205,7 +205,7 @@ Partial Public Class clsBatchCard
           typFML_BatchCard.Formula = DBStructure.clsFormula.GetFML_Formula(typFML_BatchCard.FormulaID, typConnection, False, False)
           ' Replaces the formula's unit code with the code looked up from its UOMID in
           ' UNIT_OF_MEASURE.
-          typFML_BatchCard.Formula._UOMCode = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.ID, typFML_BatchCard.Formula.UOMID, ManageParameters.SearchParam_SortByTypes.Code)
+          typFML_BatchCard.Formula._UOMCode = typConnection.prmParameters.GetParamClass("UNIT_OF_MEASURE", typFML_BatchCard.Formula.UOMID).Code
         End If
         If typFML_BatchCard.FMWorkCentreID > 0 Then
           typFML_BatchCard.FMWorkCentre = DBStructure.clsFMWorkCentre.GetFML_FMWorkCentre(typFML_BatchCard.FMWorkCentreID, typConnection, False)
@@ -214,7 +214,7 @@ Partial Public Class clsBatchCard
         Dim typProdAltUOM As New clsProdAltUOM()
         ' The customer ID of -1 is passed as is to the alternate unit lookup.
         typFML_BatchCard._ProdAltUOMID = clsProdAltUOM.GetProdAltUOM(typConnection, lDefaultCustomerID, typFML_BatchCard.ProductID, typFML_BatchCard.UOMID).ID
-        typFML_BatchCard._UOMCode = typConnection.prmParameters.GetParamID("UNIT_OF_MEASURE", ManageParameters.SearchParam_Types.ID, typFML_BatchCard.UOMID, ManageParameters.SearchParam_SortByTypes.Code)
+        typFML_BatchCard._UOMCode = typConnection.prmParameters.GetParamClass("UNIT_OF_MEASURE", typFML_BatchCard.UOMID).Code
         CheckForChildren(typFML_BatchCard, typConnection)
         If typFML_BatchCard.ParentBatchCardID > 0 Then GetParentDetails(typFML_BatchCard.ParentBatchCardID, typFML_BatchCard._ChildLevel, typFML_BatchCard._OrigBatchNumber, typConnection)
       End If
