@@ -24,6 +24,10 @@ Public Class FormulaTests
     ''' dWastage per cent wastage on the resin. Returns the saved formula.
     ''' </summary>
     Friend Shared Function SavePaintFormula(typConnection As clsConnectionVars, lFinished As Long, lResin As Long, lSolvent As Long, dWastage As Decimal) As cls_FML_Formula
+        ' A formula's procedures, procedure lines and wastage are cached for the process by ID: another test's formula of that ID is dropped.
+        clsProcedure.ClearProcedureCache(typConnection)
+        clsProcedureLine.ClearProcedureLinesCache(typConnection)
+        clsFML_Wastage.ClearWastageCache(typConnection)
         Dim lKG As Long = Kilogram(typConnection)
         Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
         typFormula.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .MixHeading = YesNoType.Yes, .MixName = "Mix"})
