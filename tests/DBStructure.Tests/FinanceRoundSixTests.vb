@@ -1,6 +1,12 @@
 ''' <summary>Finance, round 6: invoice run types, a statement's distributed extras, Thai tax of statement extras, cancelled and replaced invoices; on the stand-in database.</summary>
 Public Class FinanceRoundSixTests
 
+    ''' <summary>clsBankRecVariables and clsBankReconciliation keep their lookups for the process: forgotten before and after a test whose parameters are added in another order.</summary>
+    Private Shared Sub ForgetBankRecLookups()
+        clsBankRecVariables.Initialised = False
+        GetType(clsBankReconciliation).GetField("_bInitilised", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
+    End Sub
+
     ''' <summary>Clears the process-wide list of installed modules, as the other tests that install one do.</summary>
     Private Shared Sub ClearModules()
         GetType(clsModulesInstalled).GetField("_hstModulesInstalled", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
@@ -54,6 +60,7 @@ Public Class FinanceRoundSixTests
         Dim lEnteredID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "ENTERED").ID
         Dim lDistributedID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "DISTRIBUTED").ID
         Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
+        ForgetBankRecLookups()
         clsBankRecVariables.Initialise(typConnection)
         Dim typExtra As New cls_FMS_ReconciliationExtra With {.BankAccountID = typAccount.ID, .TypeID = lIncomeID, .TranDate = #3/30/2026#, .GLAccountID = 45, .Amount = 12.5, .Description = "Interest", .StatusID = lDistributedID}
         Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-7", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1012.5, .BankAccountID = typAccount.ID}
@@ -67,6 +74,7 @@ Public Class FinanceRoundSixTests
         ' Put back to entered (as when its journal is cancelled), the statement has none.
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsReconciliationExtra.GetSQL_UpdateStatus(lExtraID, lEnteredID, typConnection)))
         Assert.False(clsDistributions_BankReconciliation.ExistsDistributedReconcilationExtra(lStatementID, typConnection))
+        ForgetBankRecLookups()
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -78,6 +86,7 @@ Public Class FinanceRoundSixTests
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
         Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
+        ForgetBankRecLookups()
         clsBankRecVariables.Initialise(typConnection)
         clsBankReconciliation.InitialiseVar(typConnection)
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
@@ -105,6 +114,7 @@ Public Class FinanceRoundSixTests
             Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_Detail]").Rows)
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
+            ForgetBankRecLookups()
             ClearModules()
         End Try
     End Sub

@@ -24,7 +24,8 @@ Public Class FormulaTests
     ''' dWastage per cent wastage on the resin. Returns the saved formula.
     ''' </summary>
     Friend Shared Function SavePaintFormula(typConnection As clsConnectionVars, lFinished As Long, lResin As Long, lSolvent As Long, dWastage As Decimal) As cls_FML_Formula
-        ' A formula's procedures, procedure lines and wastage are cached for the process by ID: another test's formula of that ID is dropped.
+        ' A formula's procedures, procedure lines and wastage, and its product's units, are cached for the process by ID: another test's of that ID are dropped.
+        clsProdAltUOM.ClearProdAltUOMCache(typConnection)
         clsProcedure.ClearProcedureCache(typConnection)
         clsProcedureLine.ClearProcedureLinesCache(typConnection)
         clsFML_Wastage.ClearWastageCache(typConnection)
