@@ -5,7 +5,7 @@ Imports System.IO
 Public Class AreaPrintTests
 
     ''' <summary>Signs in a super user, runs actPrint, and returns the page markup shown, closing each preview (bPreviewShown when one came) and answering OK to a print dialog.</summary>
-    Private Shared Function PreviewMarkup(typConnection As clsConnectionVars, actPrint As Action, ByRef bPreviewShown As Boolean) As String
+    Friend Shared Function PreviewMarkup(typConnection As clsConnectionVars, actPrint As Action, ByRef bPreviewShown As Boolean) As String
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)

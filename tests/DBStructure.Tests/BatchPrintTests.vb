@@ -4,38 +4,6 @@ Imports System.IO
 ''' <summary>Manufacturing's printouts: batch card labels and the forms batch, on the stand-in database.</summary>
 Public Class BatchPrintTests
 
-    ''' <summary>
-    ''' Runs actPrint as a super user, who sees each page's markup before the preview: returns that markup and closes the
-    ''' preview, setting bPreviewShown when it came.
-    ''' </summary>
-    Private Shared Function PreviewMarkup(typConnection As clsConnectionVars, actPrint As Action, ByRef bPreviewShown As Boolean) As String
-        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)"))
-        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
-        Print_Preview.PrintPreview.ErrorException = Nothing
-        Dim sMarkup As String = Nothing
-        Dim bShown As Boolean
-        Dim hdlIdle As EventHandler = Sub()
-                                          For Each frmOpen As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
-                                              If TypeOf frmOpen Is Windows.Forms.PrintPreviewDialog Then
-                                                  bShown = True
-                                                  frmOpen.Close()
-                                              ElseIf frmOpen.Text = "Page markup" AndAlso sMarkup Is Nothing Then
-                                                  sMarkup = frmOpen.Controls.OfType(Of Windows.Forms.TextBox).Single().Text
-                                                  frmOpen.DialogResult = Windows.Forms.DialogResult.Cancel
-                                              End If
-                                          Next
-                                      End Sub
-        AddHandler Windows.Forms.Application.Idle, hdlIdle
-        Try
-            actPrint()
-        Finally
-            RemoveHandler Windows.Forms.Application.Idle, hdlIdle
-        End Try
-        bPreviewShown = bShown
-        Return sMarkup
-    End Function
-
     <Fact>
     Public Sub BatchCardLabelsPrintOnePageACompletion()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -53,7 +21,7 @@ Public Class BatchPrintTests
             .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %BatchNumber% %SerialBatch% %ActualQty%</LABEL></HEADER><FOOTER HEIGHT=""5""/></REPORT>",
             .SQL_Statement = "<|START|=Table>SELECT P.[Code] AS ProductCode, P.[LongDescription] AS ProductDesc, P.[Code] AS Barcode, BC.[BatchNumber], FML_BatchCardCompletion.[SerialBatch], FML_BatchCardCompletion.[UseByDate], FML_BatchCardCompletion.[MfgDate], FML_BatchCardCompletion.[ActualQty], P.[TraceabilityID] FROM [FML_BatchCardCompletion] INNER JOIN [FML_BatchCard] BC ON BC.[ID] = FML_BatchCardCompletion.[BatchCardID] INNER JOIN [Product] P ON P.[ID] = FML_BatchCardCompletion.[ProductID] WHERE FML_BatchCardCompletion.[BatchCardID] = %BatchCardID% %WhereCondition%<|END|>"}, typConnection))
         Dim bPreviewShown As Boolean
-        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardLabels(lCardID, typConnection, bSuppressErrors:=True), bPreviewShown)
+        Dim sMarkup As String = AreaPrintTests.PreviewMarkup(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardLabels(lCardID, typConnection, bSuppressErrors:=True), bPreviewShown)
 
         ' One label a completion, each with the card's number and the completion's lot.
         Dim sPages() As String = sMarkup.Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
@@ -88,7 +56,7 @@ Public Class BatchPrintTests
             .SQL_Statement = "<|START|=Table>SELECT P.[Code] AS ProductCode, P.[LongDescription] AS ProductDesc, P.[Code] AS Barcode, BC.[BatchNumber], '' AS UOMCode, FML_BatchCardCompletion.[SerialBatch], FML_BatchCardCompletion.[UseByDate], FML_BatchCardCompletion.[MfgDate], FML_BatchCardCompletion.[ActualQty], P.[TraceabilityID], '' AS Allergens FROM [FML_BatchCardCompletion] INNER JOIN [FML_BatchCard] BC ON BC.[ID] = FML_BatchCardCompletion.[BatchCardID] INNER JOIN [Product] P ON P.[ID] = FML_BatchCardCompletion.[ProductID] WHERE FML_BatchCardCompletion.[BatchCardID] = %BatchCardID% %WhereCondition%<|END|>"}, typConnection))
 
         Dim bPreviewShown As Boolean
-        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardSheets(lCardID, typConnection, iNumLabels:=2, bSuppressErrors:=True), bPreviewShown)
+        Dim sMarkup As String = AreaPrintTests.PreviewMarkup(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardSheets(lCardID, typConnection, iNumLabels:=2, bSuppressErrors:=True), bPreviewShown)
 
         ' Two sheets, each with the card's product, number, planned quantity and unit; the product has no allergens.
         Dim sPages() As String = sMarkup.Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
