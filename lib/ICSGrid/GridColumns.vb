@@ -81,6 +81,13 @@ Public Class DataGridBoolCol
     ''' <summary>Raised after a cell's ticked state is changed and written to the row.</summary>
     Public Event ValueChanged As DataGridBoolColEventHandler
 
+    ''' <summary>The suite's flags are 0/1 number columns: a cell that holds a number reads as ticked when it is not 0.</summary>
+    Protected Overrides Function GetColumnValueAtRow(source As CurrencyManager, rowNum As Integer) As Object
+        Dim oValue = If(PropertyDescriptor Is Nothing, Nothing, PropertyDescriptor.GetValue(source.List(rowNum)))
+        If TypeOf oValue Is Integer OrElse TypeOf oValue Is Long OrElse TypeOf oValue Is Short OrElse TypeOf oValue Is Byte Then Return CLng(oValue) <> 0
+        Return MyBase.GetColumnValueAtRow(source, rowNum)
+    End Function
+
     Protected Overrides Function Commit(dataSource As CurrencyManager, rowNum As Integer) As Boolean
         Dim oBefore = GetColumnValueAtRow(dataSource, rowNum)
         Dim bDone = MyBase.Commit(dataSource, rowNum)
