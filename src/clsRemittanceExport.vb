@@ -53,7 +53,7 @@ Public Class clsRemittanceExport
                 'Get header properties
                 typPayment = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID(i), typConnection)
                 'Get supplier properties
-                fpsRemittances.GetDetails(typPayment.CreditorID, typCreditors.Code, typCreditors.Name, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+                fpsRemittances.GetDetails(typPayment.CreditorID, typCreditors.Code, typCreditors.Name, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
                 'The file will now only be save under a default name.
                 sFilename = "REMITT_" & typCreditors.Code & "_" & typPayment.PaymentDate.ToString("dd MMM yyyy") & ".csv"
                 sFilename = gcmlFunction.GetValidFileName(sFilename)
@@ -111,7 +111,7 @@ Public Class clsRemittanceExport
 
             typPayment = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
             'Get the supplier' details for the header.
-            fpsRemittances.GetDetails(typPayment.CreditorID, typCreditors.Code, typCreditors.Name, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+            fpsRemittances.GetDetails(typPayment.CreditorID, typCreditors.Code, typCreditors.Name, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
             'Sets the sChequeNo Variable from Cheque Payment Form. In the case of visit EFT payments without cheques, it will either specify EFT or quote the Financial Institution reference number (typPayment.Reference)
             If sChequeNo = "" And typPayment.ChequeID > 0 Then sChequeNo = clsCheque.GetCheque(typPayment.ChequeID, typConnection).ChequeNo
             sFilename = "REMITT_" & typCreditors.Code & "_" & typPayment.PaymentDate.ToString("dd MMM yyyy") & ".csv"

@@ -1,4 +1,4 @@
-''' <summary>Finance, round 7: adjustments ticked as additional on the payment screens; on the stand-in database.</summary>
+''' <summary>Finance, round 7: adjustments ticked as additional on the payment screens, a payment's remittance advice exported through its save dialog; on the stand-in database.</summary>
 Public Class FinanceRoundSevenTests
 
     <Fact>
@@ -28,6 +28,42 @@ Public Class FinanceRoundSevenTests
         Finally
             typConnection.chlHandler.Language.Formats = hstFormats
         End Try
+    End Sub
+
+    ''' <summary>Forgets clsRemittanceExport's export formats and company details, kept for the process.</summary>
+    Private Shared Sub ForgetRemittanceFormats()
+        For Each sField As String In {"_dtvFormats", "_typCompanyInfo"}
+            GetType(clsRemittanceExport).GetField(sField, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub PaymentsRemittanceIsExportedToTheFileTheUserChoosesWithItsSupplierAndTheInvoicePaid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ForgetRemittanceFormats()
+        Dim lCreditorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('S001', 'Pallet Co', 1)")
+        Dim lInvoiceTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [CompanyInfo] ([Name]) VALUES ('Acme Freight')")
+        For Each sFormat As String() In {New String() {"CHEQUE_HEADER", "%CompanyName%,%CreditorCode%,%CreditorName%,%PaymentDate%,%ChequeNo%"}, New String() {"DETAIL", "%TypeDesc%,%DocumentNo%,%ReferenceNo%,%Amount%"}}
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4]) VALUES ('REMITTANCE_EXPORT_FORMAT', @p0, @p0, @p1)", sFormat(0), sFormat(1))
+        Next
+        Dim lPaymentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [PaymentDate], [CreditorID], [TotalAmount], [BatchReferenceNo]) VALUES ('CP0001', '2026-03-20', @p0, 60, '')", lCreditorID)
+        Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [Reference], [InvoiceDate], [CreditorID]) VALUES ('CI0001', 'SUP-881', '2026-03-02', @p0)", lCreditorID)
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@p0, @p1, @p2, 60)", lPaymentID, lInvoiceTypeID, lInvoiceID)
+        Dim sFile As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "remittance-" & Guid.NewGuid().ToString("N"))).FullName, "REMITT_S001.csv")
+        Try
+            TransportScreenJobsTests.RunAnsweringSaveDialog(Function() As Boolean
+                                                                clsRemittanceExport.ExportRemittance(lPaymentID, typConnection, "EFT 9")
+                                                                Return True
+                                                            End Function, sFile)
+
+            Assert.Equal({"Acme Freight,S001,Pallet Co," & typConnection.mlpProcessor.FormatDate(#3/20/2026#, "DATE_Medium") & ",EFT 9", "CINV,CI0001,SUP-881," & typConnection.mlpProcessor.FormatNumber(60, "Currency"), ""},
+                         IO.File.ReadAllLines(sFile, Text.Encoding.Unicode))
+        Finally
+            IO.Directory.Delete(IO.Path.GetDirectoryName(sFile), True)
+            ForgetRemittanceFormats()
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class

@@ -76,7 +76,7 @@ Public Class TransportScreenJobsTests
     ''' given from Application.Idle once the dialog's folder listing has come in from Mono's worker thread (closing the
     ''' dialog before that lets the worker post to a destroyed window). A timer keeps the loop waking meanwhile.
     ''' </summary>
-    Private Shared Function RunAnsweringSaveDialog(Of T)(ByVal fncJob As Func(Of T), ByVal sFileName As String) As T
+    Friend Shared Function RunAnsweringSaveDialog(Of T)(ByVal fncJob As Func(Of T), ByVal sFileName As String) As T
         Const eFlags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
         Dim dtSeen As Date = Date.MaxValue
         Dim hdlUser As EventHandler = Sub()
