@@ -1,4 +1,6 @@
-''' <summary>Finance, round 7: adjustments ticked as additional on the payment screens, a payment's remittance advice exported through its save dialog; on the stand-in database.</summary>
+Imports System.Windows.Forms
+
+''' <summary>Finance, round 7: adjustments ticked as additional on the payment screens, payments' remittance advice exported through the save and folder dialogs; on the stand-in database.</summary>
 Public Class FinanceRoundSevenTests
 
     <Fact>
@@ -64,6 +66,62 @@ Public Class FinanceRoundSevenTests
             ForgetRemittanceFormats()
         End Try
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Runs a job that opens a FolderBrowserDialog and answers it with sFolder and OK, as a user would, from Application.Idle (a timer keeps the loop waking).</summary>
+    Private Shared Sub RunAnsweringFolderDialog(ByVal subJob As Action, ByVal sFolder As String)
+        Const eFlags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Dim hdlUser As EventHandler = Sub()
+                                          For Each frmOpen As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                              Dim fldOwner As Reflection.FieldInfo = frmOpen.GetType().GetField("owner", eFlags)
+                                              Dim dlgFolder As FolderBrowserDialog = If(fldOwner Is Nothing, Nothing, TryCast(fldOwner.GetValue(frmOpen), FolderBrowserDialog))
+                                              If dlgFolder Is Nothing OrElse Not frmOpen.Visible Then Continue For
+                                              GetType(FolderBrowserDialog).GetField("selectedPath", eFlags).SetValue(dlgFolder, sFolder)
+                                              CType(GetType(FolderBrowserDialog).GetField("okButton", eFlags).GetValue(dlgFolder), Button).PerformClick()
+                                          Next
+                                      End Sub
+        Dim tmrWake As New Timer With {.Interval = 100}
+        AddHandler Application.Idle, hdlUser
+        tmrWake.Start()
+        Try
+            subJob()
+        Finally
+            tmrWake.Stop()
+            tmrWake.Dispose()
+            RemoveHandler Application.Idle, hdlUser
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PaymentsRemittancesAreExportedIntoTheFolderTheUserChoosesASecondOfTheSameDayNumbered()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ForgetRemittanceFormats()
+        Dim lCreditorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('S001', 'Pallet Co', 1)")
+        Dim lInvoiceTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [CompanyInfo] ([Name]) VALUES ('Acme Freight')")
+        For Each sFormat As String() In {New String() {"CHEQUE_HEADER", "%CreditorCode%,%ChequeNo%"}, New String() {"DETAIL", "%DocumentNo%,%Amount%"}}
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4]) VALUES ('REMITTANCE_EXPORT_FORMAT', @p0, @p0, @p1)", sFormat(0), sFormat(1))
+        Next
+        Dim lPaymentIDs As New List(Of Long)
+        For Each sInvoiceNo As String In {"CI0001", "CI0002"}
+            lPaymentIDs.Add(TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [PaymentDate], [CreditorID], [TotalAmount], [BatchReferenceNo]) VALUES (@p0, '2026-03-20', @p1, 60, '')", sInvoiceNo, lCreditorID))
+            Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [Reference], [InvoiceDate], [CreditorID]) VALUES (@p0, '', '2026-03-02', @p1)", sInvoiceNo, lCreditorID)
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@p0, @p1, @p2, 60)", lPaymentIDs.Last(), lInvoiceTypeID, lInvoiceID)
+        Next
+        Dim sFolder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "remittances-" & Guid.NewGuid().ToString("N"))).FullName
+        Try
+            RunAnsweringFolderDialog(Sub() clsRemittanceExport.ExportBatchRemittance(lPaymentIDs.ToArray(), typConnection, {"000101", "000102"}), sFolder)
+
+            Dim sAmount As String = typConnection.mlpProcessor.FormatNumber(60, "Currency")
+            Assert.Equal({"S001,000101", "CI0001," & sAmount, ""}, IO.File.ReadAllLines(IO.Path.Combine(sFolder, "REMITT_S001_20 Mar 2026.csv"), Text.Encoding.Unicode))
+            Assert.Equal({"S001,000102", "CI0002," & sAmount, ""}, IO.File.ReadAllLines(IO.Path.Combine(sFolder, "REMITT_S001_20 Mar 2026_1.csv"), Text.Encoding.Unicode))
+        Finally
+            IO.Directory.Delete(sFolder, True)
+            ForgetRemittanceFormats()
+        End Try
+        ' The job's own word that the files are written, and nothing else.
+        Assert.EndsWith(" clsRemittanceExport_1", typConnection.chlHandler.GetMessageHistory())
+        Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.None))
     End Sub
 
 End Class
