@@ -124,4 +124,35 @@ Public Class FinanceRoundSevenTests
         Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.None))
     End Sub
 
+    <Fact>
+    Public Sub ReceiptScreensGridsStartEmptyUnderTheirColumnsAndTheWithholdingGridShowsASavedReceiptsTaxes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTaxID As Long = AddParam(typConnection, "WTAX", "WHT3", 3)
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsWithholdingTax.SaveWithholdingTax(True, 9, eWTReferenceType.Debtor_CashReceipt, New List(Of cls_FMS_WithholdingTax) From {New cls_FMS_WithholdingTax With {.RefType = eWTReferenceType.Debtor_CashReceipt, .TaxID = lTaxID, .TaxRate = 3, .WTAmount = 3, .PaymentAmount = 100, .InvoiceID = 41}}, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+        ' The display formats the program loads at start (one table for the process, put back after).
+        Dim hstFormats As Hashtable = typConnection.chlHandler.Language.Formats
+        typConnection.chlHandler.Language.Formats = New Hashtable From {{"Currency", "#,##0.00"}, {"DecimalTwo", "0.00"}}
+        Try
+            ' A receipt with no debtor chosen yet: the allocation grid is empty, with the columns the screen reads.
+            Dim grdAllocation As New ICSGrid.StdGrid
+            Assert.True(clsCashReceipt.LoadDebtorTxnToGrid(grdAllocation, 0, 0, #3/31/2026#, Nothing, False, typConnection))
+            Dim dtvAllocation As DataView = CType(grdAllocation.DataSource, DataView)
+            Assert.Equal(0, dtvAllocation.Count)
+            Assert.True(dtvAllocation.Table.Columns.Contains("AmountPaid_Allocated") AndAlso dtvAllocation.Table.Columns.Contains("WithholdingTaxAmount"))
+            ' The withholding tax grid as the screen styles it: empty for a new receipt, a saved receipt's taxes read through its columns.
+            Dim grdTaxes As New ICSGrid.StdGrid With {.BindingContext = New BindingContext}
+            Assert.True(New clsWithholdingTax().SetTableStyle_WithholdingTax(grdTaxes, Nothing, typConnection))
+            Assert.True(clsWithholdingTax.LoadWithholdingTaxToGrid(grdTaxes, 0, eWTReferenceType.Debtor_CashReceipt, typConnection))
+            Assert.Equal(0, grdTaxes.Rows_Count)
+            Assert.Empty(clsWithholdingTax.GetWithholdingTax(grdTaxes, eWTReferenceType.Debtor_CashReceipt, typConnection))
+            Assert.True(clsWithholdingTax.LoadWithholdingTaxToGrid(grdTaxes, 9, eWTReferenceType.Debtor_CashReceipt, typConnection))
+            Assert.Equal({"WHT3", "3", "100"}, {"TaxCode", "WTAmount", "PaymentAmount"}.Select(Function(s) CStr(grdTaxes.Item(0, grdTaxes.ColIndex(s)))).ToArray())
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            typConnection.chlHandler.Language.Formats = hstFormats
+        End Try
+    End Sub
+
 End Class
