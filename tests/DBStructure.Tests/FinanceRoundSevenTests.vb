@@ -155,4 +155,27 @@ Public Class FinanceRoundSevenTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub StatementBatchStoppedByItsCallerEndsAfterTheDebtorInHand()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Dim lDebtorIDs As Long() = {"D007", "D008"}.Select(Function(s) TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES (@p0, 'Store', 60)", s)).ToArray()
+        OrderFinancePrintTests.AddSectionLayout(typConnection, "DEBTOR_ACCOUNT_PRINTINGFORMAT", "Statement %DebtorNo% %DebtorName%", "%DocumentNo%")
+        Dim prtBatch As New clsDebtorAccountPrint(typConnection)
+        Dim lstDone As New List(Of Integer)
+        Dim iJobs As Integer = 0
+        AddHandler prtBatch.FinishedGenerate, Sub(sender, e) iJobs += 1
+        ' The caller's Stop button, pressed while the first debtor is reported done.
+        AddHandler prtBatch.StatementProcesed, Sub(sender, e)
+                                                    lstDone.Add(e.NumProcessed)
+                                                    prtBatch.AbortProcess()
+                                                End Sub
+
+        prtBatch.PrintBatchDebtorAccounts(lDebtorIDs, lPeriodID, True, New Drawing.Printing.PrinterSettings, typConnection)
+
+        Assert.Equal({1}, lstDone)
+        Assert.Equal(0, iJobs)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -118,7 +118,7 @@ Public Class OrderFinancePrintTests
     End Sub
 
     ''' <summary>A layout of the four sections DocumentHeader (sTitle), LineDetail (sLine), PageFooter and DocumentFooter (the total).</summary>
-    Private Shared Sub AddSectionLayout(typConnection As clsConnectionVars, sParam As String, sTitle As String, sLine As String)
+    Friend Shared Sub AddSectionLayout(typConnection As clsConnectionVars, sParam As String, sTitle As String, sLine As String)
         Dim colSections As New Dictionary(Of String, String) From {
             {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label(sTitle) & "</HEADER>"},
             {"LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""100"" HEIGHT=""6"">" & sLine & "</LABEL>"},
