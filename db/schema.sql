@@ -13456,6 +13456,26 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('grdCustmerOrderPickPrompt', 'SELECT [CustomerOrder].[ID] AS [CustomerOrderID], [CustomerOrder].[OrderNo], [CustomerOrder].[BackOrderNo], [CustomerOrderLine].[ID] AS [CustomerOrderLineID], [CustomerOrderLine].[LineNumber], [CustomerOrderLine].[ProductID], ISNULL([Product_ML].[Code], [Product].[Code]) AS [ProductCode], ISNULL([Product_ML].[LongDescription], [Product].[LongDescription]) AS [ProductDesc], [CustomerOrder].[WarehouseID], [CustomerOrderLine].[SOHQuantity] AS [SOHQtyRequired], [Needed].[TotalSOHQtyRequired], ISNULL([WMS_ProdWH].[SOHQty], 0) - ISNULL([WMS_ProdWH].[ReservedQty], 0) AS [SOHQtyAvailable] FROM [CustomerOrderLine] INNER JOIN [CustomerOrder] ON [CustomerOrder].[ID] = [CustomerOrderLine].[CustomerOrderID] INNER JOIN (SELECT [CustomerOrderLine].[ProductID], [CustomerOrder].[WarehouseID], [CustomerOrder].[PrincipalID], SUM([CustomerOrderLine].[SOHQuantity]) AS [TotalSOHQtyRequired] FROM [CustomerOrderLine] INNER JOIN [CustomerOrder] ON [CustomerOrder].[ID] = [CustomerOrderLine].[CustomerOrderID] WHERE [CustomerOrderLine].[CustomerOrderID] IN (%CustomerOrderIDs%) GROUP BY [CustomerOrderLine].[ProductID], [CustomerOrder].[WarehouseID], [CustomerOrder].[PrincipalID]) AS [Needed] ON [Needed].[ProductID] = [CustomerOrderLine].[ProductID] AND [Needed].[WarehouseID] = [CustomerOrder].[WarehouseID] AND [Needed].[PrincipalID] = [CustomerOrder].[PrincipalID] LEFT JOIN [WMS_ProdWH] ON [WMS_ProdWH].[ProductID] = [CustomerOrderLine].[ProductID] AND [WMS_ProdWH].[WarehouseID] = [CustomerOrder].[WarehouseID] AND [WMS_ProdWH].[PrincipalID] = [CustomerOrder].[PrincipalID] INNER JOIN [Product] ON [Product].[ID] = [CustomerOrderLine].[ProductID] LEFT JOIN [Product_ML] ON [Product_ML].[ProductID] = [Product].[ID] AND [Product_ML].[LanguageID] = %LangID% WHERE [CustomerOrderLine].[CustomerOrderID] IN (%CustomerOrderIDs%) AND [Product].[NonInventoryItem] = 0 AND [Needed].[TotalSOHQtyRequired] > ISNULL([WMS_ProdWH].[SOHQty], 0) - ISNULL([WMS_ProdWH].[ReservedQty], 0) ORDER BY [CustomerOrder].[OrderNo], [CustomerOrder].[BackOrderNo], [CustomerOrderLine].[ID]', '', 'Orders short of stock')
 GO
+-- Stored statement frmDeliveryChargeAccountListbox (clsCustomerOrderShipmentDetail.GetDefaultSubcontractor and
+-- clsServerQueue, which appends WHERE [Default] = 1, so it ends in a derived table): the delivery charge accounts of an
+-- order's customer (%DEBTORID%, ReferenceTypeEnum 1) and of its destination (%SENDERRECEIVERID%, 2), one row an account,
+-- with ID the subcontractor whose SUBCONTRACTOR_CHARGE_ACCOUNTS row is the charge account (the row holds its
+-- subcontractor's ID in NumField1), and the charge and calculate accounts the order takes.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('frmDeliveryChargeAccountListbox', 'SELECT * FROM (SELECT CAST([ChargeAccount].[NumField1] AS INT) AS [ID], [DeliveryChargeAccount].[ChargeAccountID], [ChargeAccount].[Description] AS [ChargeAccount],
+ [DeliveryChargeAccount].[CalculateAccountID], [CalculateAccount].[Description] AS [CalculateAccount], [DeliveryChargeAccount].[Default]
+ FROM [DeliveryChargeAccount]
+ INNER JOIN [Param] AS [ChargeAccount] ON [ChargeAccount].[ID] = [DeliveryChargeAccount].[ChargeAccountID]
+ LEFT JOIN [Param] AS [CalculateAccount] ON [CalculateAccount].[ID] = [DeliveryChargeAccount].[CalculateAccountID]
+ WHERE ([DeliveryChargeAccount].[ReferenceTypeEnum] = 1 AND [DeliveryChargeAccount].[ReferenceID] = %DEBTORID%)
+ OR ([DeliveryChargeAccount].[ReferenceTypeEnum] = 2 AND [DeliveryChargeAccount].[ReferenceID] = %SENDERRECEIVERID%)) AS [DeliveryChargeAccounts]',
+ '', 0, GETDATE(), 0, 0, 0, 0, 'Delivery charge accounts of a customer and a destination: %DEBTORID%, %SENDERRECEIVERID%; ID is the subcontractor.', 'Delivery charge accounts')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Format], [Position], [ColWidth])
+VALUES ('frmDeliveryChargeAccountListbox', 'ChargeAccount', 'Charge account', '', 1, 150),
+       ('frmDeliveryChargeAccountListbox', 'CalculateAccount', 'Calculate account', '', 2, 150),
+       ('frmDeliveryChargeAccountListbox', 'Default', 'Default', '', 3, 60)
+GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
 -- (issue 18 writes here)
 -- Sync post-processing (clsSyncConfig.PostProcessSalesOrderLines): a warehouse's sales order commitments

@@ -913,15 +913,15 @@ Public Class clsICSForms
                 Case enumICSFormsReportItem.Asset
                     clsPrinting.Print(CStr(anyArgs(0)), _typConnection, CType(anyArgs(1), Collections.Hashtable), PrintingOptions)
                 Case enumICSFormsReportItem.Consignment_Label
-                    If anyArgs.Length = 2 Then
-                        bRetVal = clsConsignmentLabel.Print(CLng(anyArgs(0)), _typConnection, CLng(anyArgs(2)))
+                    If anyArgs.Length = 1 Then
+                        bRetVal = clsConsignmentLabel.Print(CLng(anyArgs(0)), _typConnection, 0)
                     Else
                         If TypeOf (anyArgs(0)) Is List(Of Long) Then
                             For Each lConsignmentID As Long In CType(anyArgs(0), List(Of Long))
-                                bRetVal = clsConsignmentLabel.PrintToPrinter(lConsignmentID, CType(anyArgs(1), System.Drawing.Printing.PrinterSettings), _typConnection, CLng(anyArgs(2)))
+                                bRetVal = clsConsignmentLabel.PrintToPrinter(lConsignmentID, CType(anyArgs(1), System.Drawing.Printing.PrinterSettings), _typConnection, 0)
                             Next
                         Else
-                            bRetVal = clsConsignmentLabel.PrintToPrinter(CLng(anyArgs(0)), CType(anyArgs(1), System.Drawing.Printing.PrinterSettings), _typConnection, CLng(anyArgs(2)))
+                            bRetVal = clsConsignmentLabel.PrintToPrinter(CLng(anyArgs(0)), CType(anyArgs(1), System.Drawing.Printing.PrinterSettings), _typConnection, 0)
                         End If
                     End If
                 Case enumICSFormsReportItem.Consignment, enumICSFormsReportItem.WebConsignment, enumICSFormsReportItem.WebConsignmentCopy
