@@ -8785,7 +8785,7 @@ INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALU
 GO
 -- A stocktake's lines for count entry (clsStocktakeLine.GetStocktakeLines): %StocktakeID% the stocktake, %LangID% the
 -- language of the codes. Precounted lines (their count is the system quantity) show only with %ShowPreCount% 1 or once
--- the stocktake's status is %EntryCompletedStatusID% (entry completed). The statement ends inside its WHERE: the caller
+-- the stocktake's status is %EntryCompletedStatusID% (the caller fills it with STOCKTAKE_STATUS NumField1 3, count completed). The statement ends inside its WHERE: the caller
 -- may append "AND StocktakeLine.PageNo = 999" (finished stock added later). ProcessPackagedStock folds a package's
 -- lines by PackageID, reading SOHQty, CountQty/OrigCountQty, LooseStockQty, WHBatchBinID and PalletNo, and clears
 -- ProdCode, ProdDesc, CustomerCode/CustomerDesc (the product's owner) and UOM on a package of several products.
