@@ -28,4 +28,72 @@ Public Class WarehouseRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    Private Shared Function AddProduct(typConnection As clsConnectionVars, sCode As String) As Long
+        Dim typProduct As New cls_Product With {.Code = sCode, .LongDescription = sCode}
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+        Return typProduct.ID
+    End Function
+
+    <Fact>
+    Public Sub AKitsComponentIsAddedChangedAndReadBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lKitID As Long = AddProduct(typConnection, "HAMPER"), lPartID As Long = AddProduct(typConnection, "JAM")
+        Assert.True(clsProdKitProd.InsertProdKitProd(New cls_ProdKitProd With {.ProductID = lKitID, .KitProductID = lPartID, .KitQuantity = 2, .Sequence = "1"}, typConnection))
+        Dim typLine As cls_ProdKitProd = clsProdKitProd.GetProdKitProd(CLng(typConnection.dbcConnector.GetDataSet("SELECT MAX([ID]) AS [ID] FROM [ProdKitProd]").Tables(0).Rows(0)("ID")), typConnection)
+        Assert.Equal(lPartID, typLine.KitProductID)
+
+        typLine.KitQuantity = 3
+        typLine.Mandatory = DBConnector.YesNoType.Yes
+        Assert.True(clsProdKitProd.UpdateProdKitProd(typLine, typConnection))
+
+        Dim typRead As cls_ProdKitProd = clsProdKitProd.GetProdKitProd(typLine.ID, typConnection)
+        Assert.Equal(3.0, typRead.KitQuantity)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.Mandatory)
+        Assert.Equal(lKitID, typRead.ProductID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnAlternativeProductIsAddedAndListedWithItsProduct()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long = AddProduct(typConnection, "COLA"), lAltID As Long = AddProduct(typConnection, "SODA")
+        Assert.True(clsProdAltProd.InsertProdAltProd(New cls_ProdAltProd With {.ProductID = lProductID, .AltProdID = lAltID, .Rank = "1", .IsAutoSubstitute = DBConnector.YesNoType.Yes}, typConnection))
+
+        Dim typAlts() As cls_ProdAltProd = clsProdAltProd.Populate_ProdAltProd(clsProdAltProd.GetProdAltProd(lProductID, typConnection), typConnection, lProductID)
+        Assert.Equal(lAltID, typAlts.Single().AltProdID)
+        Assert.Equal(DBConnector.YesNoType.Yes, typAlts.Single().IsAutoSubstitute)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AProductsBinClassesAreListedWithTheirCodes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long = AddProduct(typConnection, "FLOUR"), lOtherID As Long = AddProduct(typConnection, "SUGAR")
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinClass] ([Code], [Description]) VALUES ('SHELF', 'Shelf')"))
+        Dim lClassID As Long = typConnection.dbcConnector.Identity
+        Assert.True(clsProductBinClass.InsertProductBinClass(New cls_ProductBinClass With {.ProductID = lProductID, .BinClassID = lClassID, .Qty = 40}, typConnection))
+        Assert.True(clsProductBinClass.InsertProductBinClass(New cls_ProductBinClass With {.ProductID = lOtherID, .BinClassID = lClassID, .Qty = 10}, typConnection))
+
+        Dim dtvClasses As DataView = clsProductBinClass.GetProductBinClass_Dataview(lProductID, typConnection)
+        Assert.Equal(1, dtvClasses.Count)
+        Assert.Equal("SHELF", CStr(dtvClasses(0)("BinClassCode")))
+        Assert.Equal(40D, CDec(dtvClasses(0)("Qty")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockAdjustmentsLineIsRecordedCorrectedAndListed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsStockAdjustmentLine.InsertWMS_StockAdjustmentLine(New cls_WMS_StockAdjustmentLine With {.StockAdjustmentID = 7, .ProductCost = 1.5, .StockTransactionID = 21}, typConnection))
+        Assert.True(clsStockAdjustmentLine.InsertWMS_StockAdjustmentLine(New cls_WMS_StockAdjustmentLine With {.StockAdjustmentID = 8, .ProductCost = 9, .StockTransactionID = 22}, typConnection))
+        Dim typLine As cls_WMS_StockAdjustmentLine = clsStockAdjustmentLine.GetWMS_StockAdjustmentLineList(" WHERE [StockAdjustmentID] = 7", typConnection).Single()
+        typLine.ProductCost = 2.25
+        Assert.True(clsStockAdjustmentLine.UpdateWMS_StockAdjustmentLine(typLine, typConnection))
+
+        Dim lstLines As List(Of cls_WMS_StockAdjustmentLine) = clsStockAdjustmentLine.GetWMS_StockAdjustmentLineList(" WHERE [StockAdjustmentID] = 7", typConnection)
+        Assert.Equal(2.25, lstLines.Single().ProductCost)
+        Assert.Equal(21L, lstLines.Single().StockTransactionID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
