@@ -96,4 +96,78 @@ Public Class WarehouseRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APendingMovementsBatchesShowWhatTheirBinHoldsForThatMovement()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim lPendingID As Long = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
+        Dim typMovement As New cls_StockMovement
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [StockMovement] ([StockMovementNo], [StockMovementDate], [FromWarehouseID], [ToWarehouseID], [StatusID]) VALUES ('SM0001', @Today, @WarehouseID, @WarehouseID, @StatusID)",
+                                 New Hashtable From {{"@Today", Today}, {"@WarehouseID", lIDs(0)}, {"@StatusID", lPendingID}}))
+            typMovement.ID = .Identity
+        End With
+        ' 6 of the 10 in bin A reserved by this movement: the movement may still use all 10.
+        Dim typDetail As New cls_StockMovementBatchDetail With {.StockMovementID = typMovement.ID, .ProductID = lIDs(3), ._UOMID = lIDs(4), ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2), .SOHQuantity = 6, .TransferQty = 6,
+            .FromProdWHBatchBinID = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0))}
+        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID))
+
+        Dim drwBatch As DataRow = clsStockMovementBatchDetail.GetStockMovementBatches(typMovement, typConnection).Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(10D, CDec(drwBatch("FromAvailQty")))
+        Assert.Equal("A-01", CStr(drwBatch("FromBinLocationCode")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStocktakesChosenProductIsRecordedAndChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lBoltID As Long = AddProduct(typConnection, "BOLT"), lScrewID As Long = AddProduct(typConnection, "SCREW")
+        Assert.True(clsStocktakeProduct.InsertStocktakeProduct(New cls_StocktakeProduct With {.StocktakeID = 5, .ProductID = lBoltID}, typConnection))
+        Dim lRowID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT MAX([ID]) FROM [StocktakeProduct]").Tables(0).Rows(0)(0))
+        Assert.True(clsStocktakeProduct.UpdateStocktakeProduct(New cls_StocktakeProduct With {.ID = lRowID, .StocktakeID = 5, .ProductID = lScrewID}, typConnection))
+
+        Dim typStocktake As New cls_Stocktake With {.ID = 5}
+        clsStocktakeProduct.GetStocktakeProducts(typStocktake, typConnection)
+        Assert.Equal(New Long() {lScrewID}, typStocktake.ProductSelections.ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AUsersOrderNumbersTakeTheirDefaultWarehousesPrefixWhenTheWarehouseDefaultsSaySo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim fldDefaults As Reflection.FieldInfo = GetType(clsWarehouse).GetField("_typWarehouseDefaults", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        ProductTests.AddPreference(typConnection, "WAREHOUSE", "USE_WAREHOUSE_ORDER_NUMBER_PREFIX", clsYesNoVar.Yes(typConnection))
+        Dim lUserID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [OrderNumberPrefix]) VALUES ('NTH', 'North', 'N ')"))
+            Assert.True(.ExecSQL("INSERT INTO [User] ([Username], [DefaultWarehouseID]) VALUES ('ann', @WarehouseID)", New Hashtable From {{"@WarehouseID", .Identity}}))
+            lUserID = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [User] ([Username], [DefaultWarehouseID]) VALUES ('bob', 0)"))
+        End With
+        fldDefaults.SetValue(Nothing, Nothing)
+        Try
+            Assert.Equal("N", clsWarehouse.GetOrderNumberPrefixForUser_IfUsed(lUserID, typConnection))
+            Assert.Equal("", clsWarehouse.GetOrderNumberPrefixForUser_IfUsed(lUserID + 1, typConnection))
+        Finally
+            fldDefaults.SetValue(Nothing, Nothing)
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APackageNumbersStatusAndPackageAreChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_PackageNumber] ([PackageNumber], [BarCode], [PackageTypeID], [StatusID]) VALUES ('P0001', 'P0001', 3, 1)"))
+        Dim typNumber As cls_WMS_PackageNumber = clsPackageNumber.GetWMS_PackageNumber(typConnection.dbcConnector.Identity, typConnection)
+        typNumber.StatusID = 2
+        typNumber.PackageID = 44
+        Assert.True(clsPackageNumber.UpdateWMS_PackageNumber(typNumber, typConnection))
+
+        Dim typRead As cls_WMS_PackageNumber = clsPackageNumber.GetWMS_PackageNumber(typNumber.ID, typConnection)
+        Assert.Equal("P0001", typRead.PackageNumber)
+        Assert.Equal(2L, typRead.StatusID)
+        Assert.Equal(44L, typRead.PackageID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
