@@ -170,4 +170,27 @@ Public Class WarehouseRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ALineTakenOffACustomersPalletLeavesItsStockLooseInTheBin()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
+        Dim typPallet As New cls_WMS_Package With {.PalletNo = "PAL-9", .PrincipalID = 2, .WarehouseID = lIDs(0), .BinLocationID = lIDs(1)}
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [PrincipalID], [WarehouseID], [BinLocationID]) VALUES ('PAL-9', 2, @WarehouseID, @BinID)", New Hashtable From {{"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
+            typPallet.ID = .Identity
+            ' Six of the ten hinges of principal 2 in the bin are on the pallet.
+            Assert.True(.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [PrincipalID] = 2"))
+        End With
+        Dim lstRemoved As New List(Of cls_WMS_PackageLine) From {New cls_WMS_PackageLine With {.PackageID = typPallet.ID, .ProductID = lIDs(2), .Quantity = 6, ._BinLocationID = lIDs(1)}}
+
+        Assert.True(clsPackage.UpdateWMS_Package(typPallet, False, typConnection, Today, lstRemoved, typPallet), typConnection.chlHandler.GetMessageHistory())
+
+        With typConnection.dbcConnector
+            ' Off the pallet (-6 with its package) and back loose in the same bin (+6 without one): the bin keeps its ten.
+            Assert.Equal(typPallet.ID & " -6|0 6", String.Join("|", .GetDataSet("SELECT [PackageID], [Qty] FROM [WMS_StockTransaction] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & CDec(r(1)).ToString("0")).ToArray()))
+            Assert.Equal(10D, CDec(.GetDataSet("SELECT [SOHQty] FROM [WMS_ProdWHBatchBin]").Tables(0).Rows(0)(0)))
+        End With
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
