@@ -193,4 +193,19 @@ Public Class WarehouseRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AProductsTypeIsFoundFromTheProduct()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim hstTypes As Hashtable = CType(GetType(clsProduct_Cached).GetField("_hstProductType_byProduct", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Hashtable)
+        Dim typProduct As New cls_Product With {.Code = "CHAIR", .LongDescription = "Chair", .ProductTypeID = TestDatabase.AddParam(typConnection, "PRODUCT_TYPE", "FG", 0)}
+        Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
+        hstTypes.Clear()
+        Try
+            Assert.Equal("FG", clsProduct_Cached.GetProductType_FromProduct(typProduct.ID, typConnection).Code)
+        Finally
+            hstTypes.Clear()
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
