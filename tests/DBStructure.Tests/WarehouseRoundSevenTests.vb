@@ -228,4 +228,53 @@ Public Class WarehouseRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStockOrdersExtraChargeIsAddedAndCorrected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsStockOrderExtraCharges.InsertStockOrderExtraCharges(New cls_StockOrderExtraCharges With {.StockOrderID = 4, .ChargeID = 9, .ChargeQuantity = 2, .ChargeRate = 5, .ChargeTotal = 10, .Comment = "Unload"}, typConnection))
+        Dim typCharge As cls_StockOrderExtraCharges = clsStockOrderExtraCharges.Populate_StockOrderExtraCharges(New DataView(clsStockOrderExtraCharges.GetStockOrderExtraCharges(4, typConnection).Tables(0)), typConnection)
+        typCharge.ChargeQuantity = 3
+        typCharge.ChargeTotal = 15
+        Assert.True(clsStockOrderExtraCharges.UpdateStockOrderExtraCharges(typCharge, typConnection))
+
+        Dim typRead As cls_StockOrderExtraCharges = clsStockOrderExtraCharges.Populate_StockOrderExtraCharges(New DataView(clsStockOrderExtraCharges.GetStockOrderExtraCharges(4, typConnection).Tables(0)), typConnection)
+        Assert.Equal(3D, typRead.ChargeQuantity)
+        Assert.Equal(15.0, typRead.ChargeTotal)
+        Assert.Equal("Unload", typRead.Comment)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrdersImportExceptionIsLoggedAndCleared()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsStockOrderImportException.InsertStockOrderImportException(New cls_StockOrderImportException With {.StockOrderID = 4, .RawDataLine = "X,1", .ErrorMessage = "Unknown product X", .FileName = "in.csv", .LogWhen = Now}, typConnection))
+        Dim typException As cls_StockOrderImportException = clsStockOrderImportException.GetStockOrderImportException(" WHERE [StockOrderID] = 4", typConnection)
+        typException.IsExceptionCleared = 1
+        Assert.True(clsStockOrderImportException.UpdateStockOrderImportException(typException, typConnection))
+
+        Dim typRead As cls_StockOrderImportException = clsStockOrderImportException.GetStockOrderImportException(typException.ID, typConnection)
+        Assert.Equal("Unknown product X", typRead.ErrorMessage)
+        Assert.Equal(1, CInt(typRead.IsExceptionCleared))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockOrderLinesPlannedBinIsAddedAndItsQuantityChanged()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [StockOrderLine] ([StockOrderID], [ProductID]) VALUES (4, 0)"))
+            lLineID = .Identity
+        End With
+        Assert.True(clsStockOrderPrePlanning.InsertStockOrderPrePlanning(New cls_StockOrderPrePlanning With {.StockOrderLineID = lLineID, .BinLocationID = 6, .Qty = 20}, typConnection))
+        Dim typPlan As cls_StockOrderPrePlanning = clsStockOrderPrePlanning.Populate_StockOrderPrePlanning(clsStockOrderPrePlanning.GetStockOrderPrePlanningLines(4, typConnection), typConnection)
+        typPlan.Qty = 12
+        Assert.True(clsStockOrderPrePlanning.UpdateStockOrderPrePlanning(typPlan, typConnection))
+
+        Dim typRead As cls_StockOrderPrePlanning = clsStockOrderPrePlanning.Populate_StockOrderPrePlanning(clsStockOrderPrePlanning.GetStockOrderPrePlanningLines(4, typConnection), typConnection)
+        Assert.Equal(12.0, typRead.Qty)
+        Assert.Equal(6L, typRead.BinLocationID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
