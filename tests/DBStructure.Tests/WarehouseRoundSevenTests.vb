@@ -277,4 +277,21 @@ Public Class WarehouseRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStockOrderLineIsAddedAndItsOrderedQuantityCorrected()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long = AddProduct(typConnection, "RICE")
+        Assert.True(clsStockOrderLine.InsertStockOrderLine(New cls_StockOrderLine With {.LineNumber = 1, .StockOrderID = 4, .ProductID = lProductID, .QtyOrdered = 20, .SOHQtyOrdered = 20, .Notes = "Pallet rack"}, typConnection))
+        Dim typLine As cls_StockOrderLine = clsStockOrderLine.Populate_StockOrderLine(clsStockOrderLine.GetStockOrderLines(4, typConnection), typConnection)
+        typLine.QtyOrdered = 25
+        typLine.SOHQtyOrdered = 25
+        Assert.True(clsStockOrderLine.UpdateStockOrderLine(typLine, typConnection))
+
+        Dim typRead As cls_StockOrderLine = clsStockOrderLine.Populate_StockOrderLine(clsStockOrderLine.GetStockOrderLines(4, typConnection), typConnection)
+        Assert.Equal(25.0, CDbl(typRead.QtyOrdered))
+        Assert.Equal(lProductID, typRead.ProductID)
+        Assert.Equal("Pallet rack", typRead.Notes)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
