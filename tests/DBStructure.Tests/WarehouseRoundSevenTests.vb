@@ -294,4 +294,22 @@ Public Class WarehouseRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AConsignmentsInstructionsChargeTypeAndPickupDateAreCopiedToItsStockOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOrderID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [StockOrder] ([OrderNo], [Instructions]) VALUES ('SO0001', 'Old')"))
+            lOrderID = .Identity
+            ' Within the consignment update's transaction, as clsConsignment.UpdateConsignment runs it.
+            Assert.True(.BeginTransaction())
+            Assert.True(clsStockOrder.UpdateSharedConsignmentFields(lOrderID, "Rear dock", 7, typConnection, #3/4/2026#))
+            Assert.True(.CommitTransaction())
+
+            Dim drwOrder As DataRow = .GetDataSet("SELECT [Instructions], [ChargeTypeID], [PickupDate] FROM [StockOrder] WHERE [ID] = " & lOrderID).Tables(0).Rows(0)
+            Assert.Equal("Rear dock 7 2026-03-04", drwOrder("Instructions") & " " & drwOrder("ChargeTypeID") & " " & CDate(drwOrder("PickupDate")).ToString("yyyy-MM-dd"))
+        End With
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
