@@ -112,13 +112,14 @@ Public Class clsConsignmentPrint
     ''' <remarks>Doesn't print documents or labels, just the consignment.</remarks>
     Public Shared Function PrintConsignmentToPdf(ByVal lConsignmentID As Long, _
                                    ByVal sFileName As String, _
-                                   ByVal typConnection As clsConnectionVars _
+                                   ByVal typConnection As clsConnectionVars, _
+                                   Optional ByVal stmOutput As System.IO.Stream = Nothing _
                                    ) As Boolean
         Try
 
-            ' A non-empty sFileName makes PrintConsign write a PDF. An empty one gives a preview
-            ' instead.
-            Return PrintConsign(lConsignmentID, typConnection, , sFileName)
+            ' A non-empty sFileName, or else stmOutput, makes PrintConsign write a PDF. Neither gives
+            ' a preview instead.
+            Return PrintConsign(lConsignmentID, typConnection, , sFileName, stmOutput)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler _
@@ -138,7 +139,8 @@ Public Class clsConsignmentPrint
     Private Shared Function PrintConsign(ByVal lConsignmentID As Long, _
                                    ByVal typConnection As clsConnectionVars, _
                                    Optional ByVal pstSettings As System.Drawing.Printing.PrinterSettings = Nothing, _
-                                   Optional ByVal sFileName As String = "" _
+                                   Optional ByVal sFileName As String = "", _
+                                   Optional ByVal stmOutput As System.IO.Stream = Nothing _
                                    ) As Boolean
         ' Shared body of the three public consignment print methods. Output choice: a file name
         ' wins over printer settings, and preview is the fallback. Errors are logged through
@@ -223,8 +225,8 @@ Public Class clsConsignmentPrint
                 Print_Preview.PrintPreview.SuppressErrors = True
             End If
 
-            If sFileName <> "" Then
-                prtDoc.PrintToPDF(sPrintingFormat, dtsPrintData, Nothing, hshAssocArrayList, sFileName)
+            If sFileName <> "" OrElse stmOutput IsNot Nothing Then
+                prtDoc.PrintToPDF(sPrintingFormat, dtsPrintData, Nothing, hshAssocArrayList, sFileName, , stmOutput)
             ElseIf Not (pstSettings Is Nothing) Then
                 prtDoc.PrintToPrinter(sPrintingFormat, dtsPrintData, _
                                                hshAssocArrayList, pstSettings)

@@ -926,7 +926,7 @@ Public Class clsICSForms
                     End If
                 Case enumICSFormsReportItem.Consignment, enumICSFormsReportItem.WebConsignment, enumICSFormsReportItem.WebConsignmentCopy
                     If ReportDestination = enumICSFormsOutputDestination.SaveToPDF Then
-                        clsConsignmentPrint.PrintConsignmentToPdf(CLng(anyArgs(0)), ReportFilename, _typConnection)
+                        clsConsignmentPrint.PrintConsignmentToPdf(CLng(anyArgs(0)), ReportFilename, _typConnection, ReportStream)
                     Else
                         If anyArgs.Length = 1 Then
                             clsConsignmentPrint.PrintConsignment(CLng(anyArgs(0)), _typConnection)
