@@ -34,4 +34,20 @@ Public Class ServicesRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnAccountsEmailListIsCheckedAsItsGridShowsIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim objEmail As New clsEmail
+        Using grdEmails As New Windows.Forms.DataGrid
+            objEmail.SetTableStyle(grdEmails, typConnection)
+            Dim typKept As New cls_Email With {.EmailTypeID = 3, .EmailAddress = "accounts@acme.test", .IsDefault = 1}
+            ' A removed row's default does not count against the kept one.
+            Assert.True(objEmail.ValidateEmail({typKept, New cls_Email With {.EmailTypeID = 3, .EmailAddress = "old@acme.test", .IsDefault = 1, ._IsDeleted = True}}, typConnection))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+            Assert.False(objEmail.ValidateEmail({typKept, New cls_Email With {.EmailTypeID = 4, .EmailAddress = "sales@acme.test", .IsDefault = 1}}, typConnection))
+            Assert.EndsWith(" Email_1", typConnection.chlHandler.GetMessageHistory())
+        End Using
+    End Sub
+
 End Class
