@@ -50,4 +50,28 @@ Public Class ServicesRoundSevenTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ADataTransferJobsExtractStepSavesTheAttachmentsOfTheMailsItFinds()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sWork As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSevenTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sWork, "in"))
+        File.WriteAllText(Path.Combine(sWork, "in", "000000000001.eml"), String.Join(vbCrLf, {
+            "From: orders@acme.test", "Subject: Orders", "Content-Type: multipart/mixed; boundary=""XX""", "",
+            "--XX", "Content-Type: text/plain", "", "Today's orders are attached.", "",
+            "--XX", "Content-Type: text/csv; name=""orders.csv""", "Content-Disposition: attachment; filename=""orders.csv""", "", "CO-7,12", "--XX--", ""}))
+        File.WriteAllText(Path.Combine(sWork, "in", "notes.txt"), "not a mail")
+        Dim typJob As New cls_DT_Job With {.Code = "MAILIN", .Description = "Orders by mail", .Active = DBConnector.YesNoType.Yes}
+        typJob.Actions.Add(New cls_DT_Action With {.Action = EnumActionType.Folder_Create, .TransferType = EnumTransferType.Local_PC, .SequenceNo = 1, .TargetDirectory = Path.Combine(sWork, "out")})
+        typJob.Actions.Add(New cls_DT_Action With {.Action = EnumActionType.Email_ExtractAttachment, .TransferType = EnumTransferType.Local_PC, .SequenceNo = 2,
+                                                   .SourceDirectory = Path.Combine(sWork, "in"), .SourceFile = "*.eml", .TargetDirectory = Path.Combine(sWork, "out")})
+        Assert.True(clsDT_Job.InsertDT_Job(typConnection, typJob))
+
+        Assert.Equal("True", clsDT_Job.ExecuteDataTransferJob(typConnection, "MAILIN"))
+
+        Assert.Equal({"orders.csv"}, Directory.GetFiles(Path.Combine(sWork, "out")).Select(Function(f) Path.GetFileName(f)).ToArray())
+        Assert.StartsWith("CO-7,12", File.ReadAllText(Path.Combine(sWork, "out", "orders.csv")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sWork, True)
+    End Sub
+
 End Class
