@@ -74,4 +74,30 @@ Public Class ServicesRoundSevenTests
         Directory.Delete(sWork, True)
     End Sub
 
+    <Fact>
+    Public Sub ADataTransferJobsGetMailStepSavesEachMailOfTheMailboxAndEmptiesIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sWork As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSevenTests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sWork, "mailbox"))
+        File.WriteAllText(Path.Combine(sWork, "mailbox", "1"), "Subject: Orders" & vbCrLf & vbCrLf & "CO-7,12" & vbCrLf)
+        File.WriteAllText(Path.Combine(sWork, "mailbox", "2"), "Subject: Stock" & vbCrLf & vbCrLf & ".WIDGET,4" & vbCrLf)
+        Using srvMail As New Pop3Server.MailboxServer(Path.Combine(sWork, "mailbox"), "orders", "secret")
+            Dim typJob As New cls_DT_Job With {.Code = "MAILGET", .Description = "Orders mailbox", .Active = DBConnector.YesNoType.Yes}
+            typJob.Actions.Add(New cls_DT_Action With {.Action = EnumActionType.Email_GetEmail, .TransferType = EnumTransferType.Local_PC, .SequenceNo = 1, .TargetDirectory = Path.Combine(sWork, "in"),
+                                                       .IPAddress = "127.0.0.1", .PortNo = srvMail.Port, .Username = "orders", .Password = "secret"})
+            Assert.True(clsDT_Job.InsertDT_Job(typConnection, typJob))
+
+            Assert.Equal("True", clsDT_Job.ExecuteDataTransferJob(typConnection, "MAILGET"))
+        End Using
+
+        ' Each mail is saved under its number on the server, as .eml; the mailbox is left empty.
+        Dim sSaved() As String = Directory.GetFiles(Path.Combine(sWork, "in")).OrderBy(Function(f) f).ToArray
+        Assert.Equal({"000000000001.", "000000000002."}, sSaved.Select(Function(f) Path.GetFileName(f).Substring(0, 13)).ToArray)
+        Assert.True(sSaved.All(Function(f) f.EndsWith(".eml")))
+        Assert.Equal({"Subject: Orders" & vbCrLf & vbCrLf & "CO-7,12" & vbCrLf, "Subject: Stock" & vbCrLf & vbCrLf & ".WIDGET,4" & vbCrLf}, sSaved.Select(Function(f) File.ReadAllText(f)).ToArray)
+        Assert.Empty(Directory.GetFiles(Path.Combine(sWork, "mailbox")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sWork, True)
+    End Sub
+
 End Class
