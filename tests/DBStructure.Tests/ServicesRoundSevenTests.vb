@@ -100,4 +100,28 @@ Public Class ServicesRoundSevenTests
         Directory.Delete(sWork, True)
     End Sub
 
+    <Fact>
+    Public Sub AReferencesDocumentListIsEditedInItsGridAndAFilesDetailsUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFile As New cls_DocumentFile With {.ReferenceID = 40, .LocalName = "contract.pdf", .NameOnServer = "40_1.pdf", .DocumentFileType = "pdf",
+                                                  .Description = "Contract", .SavedDate = #2026-05-04#, .Version = 1, .Active = DBConnector.YesNoType.Yes}
+        Assert.True(clsDocumentFile.InsertDocumentFile(typFile, typConnection))
+        Dim lFileID As Long = clsDocumentFile.GetDocumentFileID("contract.pdf", typConnection)
+        Using grdFiles As New ICSGrid.DBGrid
+            grdFiles.DataSource = typConnection.dbcConnector.GetDataTable(clsDocumentFile.GetSQL_DocumentFile(" WHERE [ReferenceID] = 40", typConnection)).DefaultView
+
+            clsDocumentFile.AddToGrid(grdFiles, New cls_DocumentFile With {.ReferenceID = 40, .LocalName = "plan.pdf", .NameOnServer = "40_2.pdf", .DocumentFileType = "pdf",
+                                                                            .Description = "Site plan", .SavedDate = #2026-05-06#, .Version = 1, .Active = DBConnector.YesNoType.Yes}, typConnection)
+            Assert.Equal("Site plan", clsDocumentFile.RetrieveFromGrid(grdFiles, 1, typConnection).Description)
+            clsDocumentFile.RemoveFromGrid(grdFiles, lFileID, typConnection)
+            Assert.Equal({"plan.pdf"}, CType(grdFiles.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) r("LocalName").ToString).ToArray)
+        End Using
+
+        Dim typRead As cls_DocumentFile = clsDocumentFile.DocumentFile(lFileID, typConnection)
+        typRead.Description = "Signed contract"
+        Assert.True(clsDocumentFile.UpdateDocumentFile(typRead, typConnection))
+        Assert.Equal("Signed contract", clsDocumentFile.DocumentFile(lFileID, typConnection).Description)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
