@@ -2,9 +2,6 @@
 ' "get e-mail" step (clsDTEmail.GetEmail) reads a mailbox from: one mailbox, the files of a folder
 ' (a message a file, in name order), one user and password, on 127.0.0.1 at a free port. Messages
 ' marked with DELE leave LIST at once and their files are removed at QUIT, as RFC 1939 says.
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text
 
 Public NotInheritable Class MailboxServer
     Implements IDisposable
