@@ -68,12 +68,12 @@ Partial Public Class clsConsignment
                 clsDepot.GetDetails(typConsignment.PickupDepotID, _
                         typConsignment._FromDepotCode, _
                         typConsignment._FromDepotDesc, "", "", _
-                        AdvancedTextBox.eSearchField.Code, _
+                        AdvancedTextBox.eSearchField.ID, _
                         typConnection.chlHandler)
                 clsDepot.GetDetails(typConsignment.DeliveryDepotID, _
                         typConsignment._ToDepotCode, _
                         typConsignment._ToDepotDesc, "", "", _
-                        AdvancedTextBox.eSearchField.Code, _
+                        AdvancedTextBox.eSearchField.ID, _
                         typConnection.chlHandler)
             Else
 

@@ -546,7 +546,7 @@ Friend Class clsTMSInvoicePrint
             If (Me._typInvoice.CreditNotesInvoiceID > 0) Then
                 Dim clsTempInvoice As clsInvoice = New clsInvoice()
 
-                clsTempInvoice.GetDetails(Me._typInvoice.CreditNotesInvoiceID, sCreditInvoiceNo, "", "", "", AdvancedTextBox.eSearchField.Code, Me._typConnection.chlHandler)
+                clsTempInvoice.GetDetails(Me._typInvoice.CreditNotesInvoiceID, sCreditInvoiceNo, "", "", "", AdvancedTextBox.eSearchField.ID, Me._typConnection.chlHandler)
             End If
             dteDueDate = clsDocumentAgeing.GetDueDate(Me._typInvoice.CustID, Me._typInvoice.DateField1, Me._typConnection, 1)
 
@@ -1409,7 +1409,7 @@ Friend Class clsTMSInvoicePrint
 
             sbDebtorHead.AppendLine(GetReportXML("DebtorHeader", iSectionHeight))
 
-            clsCommonFunctions.GetDetail(Me._typInvoice.InvoiceLines(Me._iLineCounter).NumField8, sDebtorCode, sDebtorDesc, AdvancedTextBox.eSearchField.Code, "Debtor", "DebtorNo", "DebtorName", True, "DebtorID", _typConnection.chlHandler)
+            clsCommonFunctions.GetDetail(Me._typInvoice.InvoiceLines(Me._iLineCounter).NumField8, sDebtorCode, sDebtorDesc, AdvancedTextBox.eSearchField.ID, "Debtor", "DebtorNo", "DebtorName", True, "DebtorID", _typConnection.chlHandler)
             ' iHeight is ByRef and is moved below the debtor heading for the caller.
             clsCommonFunctions.SetXMLPosition(sbDebtorHead, "LineYPlus", iHeight, _typConnection)
             sbDebtorHead.Replace("%DebtorCode%", HtmlEncode(sDebtorCode))

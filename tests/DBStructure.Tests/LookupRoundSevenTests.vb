@@ -1,0 +1,47 @@
+''' <summary>Lookups, round 7: records looked up from the ID a job holds (loaded consignments' depots, a printed credit note's invoice and a line's debtor); on the stand-in database.</summary>
+Public Class LookupRoundSevenTests
+
+    <Fact>
+    Public Sub ALoadedConsignmentNamesItsStoredDepots()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lSydneyID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
+        Dim lMelbourneID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')")
+        Dim typStored As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", ._UseSuppliedConsignmentNo = True, .SenderAreaID = 3, .ReceiverAreaID = 4, .PickupDepotID = lSydneyID, .DeliveryDepotID = lMelbourneID}
+        Assert.True(clsConsignment.InsertConsignment(typStored, typConnection))
+
+        Dim typConsignment As cls_TMS_Consignment = clsConsignment.GetConsignment(typStored.ID, typConnection)
+
+        Assert.Equal("SYD Sydney MEL Melbourne", String.Join(" ", typConsignment._FromDepotCode, typConsignment._FromDepotDesc, typConsignment._ToDepotCode, typConsignment._ToDepotDesc))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub APrintedCreditNoteNamesTheInvoiceItCreditsAndTheDebtorOfItsLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""5"" Y=""1"" WIDTH=""150"" HEIGHT=""6"">%InvoiceNo% credits %CreditInvoiceNo%</LABEL></HEADER>"}),
+                                          ({"DebtorHeader", "<LABEL X=""5"" Y=""%LineYPlus%"" WIDTH=""150"" HEIGHT=""6"">For %DebtorCode% %DebtorDesc%</LABEL>"}),
+                                          ({"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}), ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [Active], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', @p0, @p0, @p1, 10, 1, GETDATE())", sSection(0), sSection(1))
+        Next
+        ' A line raised against a parent names the debtor it was raised for.
+        ProductTests.AddPreference(typConnection, "CONSIGNMENT_INVOICING", "CN_INV_RAISE_AGAINST_PARENT", clsYesNoVar.Yes(typConnection))
+        Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D009', 'Bolt Traders')")
+        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
+        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .DateField1 = #3/10/2026#, .InvoiceDistributions = {}, .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1}}}
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+        Dim typCredit As New cls_FMS_InvoiceHeader With {.CustID = 7, .DateField1 = #3/11/2026#, .CreditNotesInvoiceID = typInvoice.ID, .InvoiceDistributions = {}, .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = -100, .LineID = 1, .NumField8 = lDebtorID}}}
+        Assert.True(clsInvoice.SaveInvoice(typCredit, typConnection))
+        Dim bShown As Boolean
+
+        Dim sMarkup As String = AreaPrintTests.PreviewMarkup(typConnection, Sub() clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoice(typCredit.ID, typConnection), bShown)
+
+        Assert.True(bShown)
+        Assert.Contains("INV0002 credits INV0001", sMarkup)
+        Assert.Contains("For D009 Bolt Traders", sMarkup)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
+    End Sub
+
+End Class
