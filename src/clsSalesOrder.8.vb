@@ -421,7 +421,7 @@ Partial Public Class clsSalesOrder
 
                 If clsPurchaseOrder.WouldReversalMakeStockNegative(typRelatedPurchaseOrder.ID, strStockAvailable, typConnection) Then
 
-                    clsCommonFunctions.GetDetail(typRelatedPurchaseOrder.WarehouseID, strWarehouseCode, "", eSearchField.Code, "WMS_Warehouse", "Code", "Description", False, "", typConnection.chlHandler)
+                    clsCommonFunctions.GetDetail(typRelatedPurchaseOrder.WarehouseID, strWarehouseCode, "", eSearchField.ID, "WMS_Warehouse", "Code", "Description", False, "", typConnection.chlHandler)
 
                     ' With ALLOW_NEGATIVE the user may accept negative stock. Without it the
                     ' reversal is refused.

@@ -44,4 +44,32 @@ Public Class LookupRoundSevenTests
         clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
     End Sub
 
+    <Fact>
+    Public Sub AnOrderWhoseReplenishmentWasReceiptedIsNotReversedAndTheWarehouseIsNamed()
+        Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        Dim lPricedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "PRI", eSalesOrdFinancialStatus.Priced)
+        ' Destination 77 is the sender and receiver of warehouse NORTH, which the despatch replenishes on a purchase order.
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_Warehouse] ([Code], [Description], [SenderReceiverID]) VALUES ('NORTH', 'North store', 77)")
+        Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5, lPricedID)
+        Dim bPicked As Boolean
+        Assert.True(clsSalesOrderAutoDespatch.DespatchSalesOrder(typOrder.ID, True, typConnection, bPicked), typConnection.chlHandler.GetMessageHistory())
+        ' The reversal reads the statuses by their Value (as PURCHASE_ORDER_STATUS's rows hold it).
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [Value] = [NumField1] WHERE [Param] = 'SALES_ORDER_PHYSICAL_STATUS'"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [PurchaseOrder] SET [StatusID] = (SELECT [ID] FROM [Param] WHERE [Param] = 'PURCHASE_ORDER_STATUS' AND [Code] = 'REC')"))
+        clsParamVar.Reset(typConnection, "SALES_ORDER_PHYSICAL_STATUS")
+        clsParamVar.Reset(typConnection, "PURCHASE_ORDER_STATUS")
+        ' NORTH received all 60 and holds 20 of them now.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [PurchaseOrderLine] SET [SOHQtyReceived] = 60"))
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) SELECT [PrincipalID], @p0, [WarehouseID], 20 FROM [PurchaseOrder]", lProductID)
+
+        Assert.False(clsSalesOrder.ReverseSalesOrder(typOrder.ID, lPricedID, False, 0, False, typConnection))
+
+        ' Reversing would take the 60 received back out of NORTH's 20: the user is told where and which product.
+        Assert.Matches("^\S+ \S+ clsSalesOrder_27: SO0001-00, NORTH, \tWIDGET\s*$", typConnection.chlHandler.GetMessageHistory())
+        clsParamVar.Reset(typConnection, "SALES_ORDER_PHYSICAL_STATUS")
+        clsParamVar.Reset(typConnection, "PURCHASE_ORDER_STATUS")
+    End Sub
+
 End Class
