@@ -252,7 +252,7 @@ Public Class clsPrintPurchaseOrderReceipt
 			End If
 
 			With _typPurchaseOrder
-				objCreditor.GetDetails(.SupplierID, sCreditorNo, sCreditorName, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler)
+				objCreditor.GetDetails(.SupplierID, sCreditorNo, sCreditorName, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 				objUser.GetDetails(.EnteredByID, "", sUserName, "", "", AdvancedTextBox.eSearchField.ID, typConnection.chlHandler)
 
 				stbHeader.Replace("%CompanyName%", System.Web.HttpUtility.HtmlEncode(_typCompanyInfo.Name))

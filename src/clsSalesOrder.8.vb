@@ -419,7 +419,7 @@ Partial Public Class clsSalesOrder
 
                 bAllowNegativeStock = (clsClientPreferences.GetClientPrefDefaultID("ALLOW_NEGATIVE", typConnection) = clsYesNoVar.Yes(typConnection))
 
-                If clsPurchaseOrder.WouldReversalMakeStockNegative(typRelatedPurchaseOrder.ID, strStockAvailable, typConnection) Then
+                If clsPurchaseOrder.WouldReversalMakeStockNegative(typRelatedPurchaseOrder.ID, strStockAvailable, typConnection) AndAlso strStockAvailable <> "" Then
 
                     clsCommonFunctions.GetDetail(typRelatedPurchaseOrder.WarehouseID, strWarehouseCode, "", eSearchField.ID, "WMS_Warehouse", "Code", "Description", False, "", typConnection.chlHandler)
 

@@ -68,6 +68,12 @@ Public Class LookupRoundSevenTests
 
         ' Reversing would take the 60 received back out of NORTH's 20: the user is told where and which product.
         Assert.Matches("^\S+ \S+ clsSalesOrder_27: SO0001-00, NORTH, \tWIDGET\s*$", typConnection.chlHandler.GetMessageHistory())
+        ' With 80 in NORTH the 60 can go back out: no product is short, and what stops the reversal now is
+        ' that the replenishment is not set to be received automatically.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWH] SET [SOHQty] = 80 WHERE [WarehouseID] <> 4"))
+        Dim iRefused As Integer = typConnection.chlHandler.GetMessageHistory().Length
+        Assert.False(clsSalesOrder.ReverseSalesOrder(typOrder.ID, lPricedID, False, 0, False, typConnection))
+        Assert.Matches("^\s*\S+ \S+ clsSalesOrder_26: SO0001-00\s*$", typConnection.chlHandler.GetMessageHistory().Substring(iRefused))
         clsParamVar.Reset(typConnection, "SALES_ORDER_PHYSICAL_STATUS")
         clsParamVar.Reset(typConnection, "PURCHASE_ORDER_STATUS")
     End Sub
