@@ -5418,13 +5418,14 @@ BEGIN
     RETURN @Next
 END
 GO
--- dbo.UpdateManifestLineSMSStatus: the MANIFEST_SMS_STATUS of the text message sent for a manifest line (for every
--- line of the manifest when @ManifestLineID is 0).
-CREATE PROCEDURE [dbo].[UpdateManifestLineSMSStatus] @ManifestID INT, @ManifestLineID INT, @StatusID INT
+-- dbo.UpdateManifestLineSMSStatus: the MANIFEST_SMS_STATUS of the text message sent for a consignment's line on a
+-- manifest. Its caller (clsSendSMS_MessageMedia.PostProcess) passes the SMS log's DocumentID and DocumentID_2, which
+-- hold the consignment and the manifest (clsSendSMS.CreateNextJobSMSLog).
+CREATE PROCEDURE [dbo].[UpdateManifestLineSMSStatus] @ConsignmentID INT, @ManifestID INT, @StatusID INT
 AS
 BEGIN
     UPDATE [TMS_ManifestLine] SET [SMSStatusID] = @StatusID
-    WHERE [ManifestID] = @ManifestID AND (@ManifestLineID = 0 OR [ID] = @ManifestLineID)
+    WHERE [ConsignmentID] = @ConsignmentID AND [ManifestID] = @ManifestID
 END
 GO
 -- dbo.CreateSendRecvFromDebtor: a sender/receiver for a new debtor, with its number and name and linked to it, unless

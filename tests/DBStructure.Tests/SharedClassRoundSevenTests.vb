@@ -1,0 +1,40 @@
+''' <summary>
+''' The shared classes (issue 18, other.tsv), round 7: the left findings of round 6 decided again; the one mended is the
+''' manifest line's SMS status set once a next-job text message is sent.
+''' </summary>
+Public Class SharedClassRoundSevenTests
+
+    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
+        Dim colParameters As New Hashtable
+        For i As Integer = 0 To oValues.Length - 1
+            colParameters.Add("@p" & i, oValues(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    <Fact>
+    Public Sub ASentNextJobSmsMarksItsConsignmentsLineOnTheManifest()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "NEXTJOB", EnumEmailAndExportType.Consignment_NextJob_Alert)
+        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        ' MANIFEST_SMS_STATUS is read by its Value: 2 next job sent, 3 next job failed.
+        Dim lSentID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_SENT', 'Next job sent', '2')")
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_FAILED', 'Next job failed', '3')")
+        ' Manifest 9 carries consignments 21 and 22; 22 is the next job, whose log CreateNextJobSMSLog writes this way.
+        Dim lLineIDs As New List(Of Long)
+        For Each lConsignmentID As Long In {21, 22}
+            Assert.True(clsManifestLine.InsertTMS_ManifestLine(New cls_TMS_ManifestLine With {.ManifestID = 9, .ConsignmentID = lConsignmentID, .ManifestType = e_ManifestType.Delivery}, typConnection))
+            lLineIDs.Add(typConnection.dbcConnector.Identity())
+        Next
+        Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_NextJob_Alert, 22, typConnection, 9))
+        Dim lLogID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [SMSLog]").Rows(0)(0))
+
+        Call New clsSendSMS_MessageMedia().PostProcess(True, lLogID, Nothing, "", typConnection)
+
+        Dim tblLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID], [SMSStatusID] FROM [TMS_ManifestLine] ORDER BY [ID]")
+        Assert.Equal({lLineIDs(0), 0L, lLineIDs(1), lSentID}, {CLng(tblLines.Rows(0)(0)), CLng(tblLines.Rows(0)(1)), CLng(tblLines.Rows(1)(0)), CLng(tblLines.Rows(1)(1))})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
