@@ -115,8 +115,8 @@ Partial Public Class clsBatchCard
             Dim typCapacityBreach As New clsCapacityBreach
             Dim sUOMWC As String = clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, typFMWC.CapacityUOMID)
             Dim decWastage As Decimal = 0
-            ' Capacity is judged on the parent card's formula quantity plus wastage, not on
-            ' decBatchQuantity. decBatchQuantity is only recorded as OrigQty.
+            ' Capacity is judged on the card's formula quantity plus wastage (for a sub-batch,
+            ' the simulated sub-batch card). decBatchQuantity is only recorded as OrigQty.
             Dim decTotalBatchQty As Decimal = typParentBatchCard.FormulaQty
 
 
@@ -308,7 +308,7 @@ Partial Public Class clsBatchCard
 
             typThisNewBatchCard = PopulateBatchHeader(typFormulaLine, typParentBatch, typThisFMWC, decThisQty, typProdAltUOM, typProcedure, typProduct, dtvWastage, typConnection)
 
-            CheckCapacityFMWorkCentre(typParentBatch, typFormulaLine.ProductID, typFormulaLine.UOMID, typThisFMWC, decThisQty, dtvWastage, lstCapacityBreach, typConnection)
+            CheckCapacityFMWorkCentre(typThisNewBatchCard, typFormulaLine.ProductID, typFormulaLine.UOMID, typThisFMWC, decThisQty, dtvWastage, lstCapacityBreach, typConnection)
 
             ' Quantities of 10 or less keep 4 decimals, so small amounts do not lose precision.
             If decThisQty > 10 Then
