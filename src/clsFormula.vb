@@ -749,7 +749,7 @@ Public Class clsFormula
                     ' from its first returned line. That quantity scales the sub-formula's
                     ' ordinary lines. The stock-on-hand quantity on the next line scales its
                     ' packaging and pre-pack lines.
-                    decParentMultiply = clsUnitOfMeasure.GetUnitOfMeasureQty(typFormLine.UOMID, lstAddedFormula.Item(0)._FormulaUOMID, typFormLine.ProductID, typFormLine.Quantity, typConnection)
+                    If lstAddedFormula.Count > 0 Then decParentMultiply = clsUnitOfMeasure.GetUnitOfMeasureQty(typFormLine.UOMID, lstAddedFormula.Item(0)._FormulaUOMID, typFormLine.ProductID, typFormLine.Quantity, typConnection)
                     decParentMultiplyStockOnHand = clsUnitOfMeasure.GetStockOnHandUOMQty(typFormLine.ProductID, typFormLine.UOMID, typFormLine.Quantity, typConnection)
 
                     ' The map is keyed by sub-formula ID and Add throws on a duplicate key.

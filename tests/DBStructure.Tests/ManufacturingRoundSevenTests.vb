@@ -43,4 +43,25 @@ Public Class ManufacturingRoundSevenTests
         Assert.Equal(1, Text.RegularExpressions.Regex.Matches(sHistory, "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d ", Text.RegularExpressions.RegexOptions.Multiline).Count)
     End Sub
 
+    <Fact>
+    Public Sub FormulaWhoseSubFormulaHasNoLinesYetKeepsItsOtherLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lBase As Long = FormulaTests.SeedProduct(typConnection, "BASE"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+        Dim lKG As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lPaint).Tables(0).Rows(0)(0))
+        ' The base formula is saved before its lines are entered.
+        Dim typBase As New cls_FML_Formula With {.Code = "BASE", .Description = "Base", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
+        typBase.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lBase, .IsDefault = 1})
+        Assert.True(clsFormula.InsertFML_Formula(typBase, False, typConnection))
+        Dim typPaint As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
+        typPaint.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .SortingPosition = 1, .ProductID = lBase, .Quantity = 50, .UOMID = lKG, .OtherFormulaID = typBase.ID})
+        typPaint.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .SortingPosition = 2, .ProductID = lResin, .Quantity = 50, .UOMID = lKG})
+        typPaint.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lPaint, .IsDefault = 1})
+        Assert.True(clsFormula.InsertFML_Formula(typPaint, False, typConnection))
+
+        Dim typRead As cls_FML_Formula = clsFormula.GetFML_Formula(typPaint.ID, typConnection)
+
+        Assert.Equal(lBase & " " & lResin, String.Join(" ", typRead.FormulaLines.Select(Function(l) l.ProductID)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
