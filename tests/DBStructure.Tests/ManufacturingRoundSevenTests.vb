@@ -64,4 +64,88 @@ Public Class ManufacturingRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub InvoicedMarineOrderTakesItsChassisWithTheFirstMarineLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lInStockID As Long = TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "INSTOCK", eChassisStatus.InStock)
+        TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "CONSIGN", eChassisStatus.Consignment)
+        Dim lInvoicedID As Long = TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "INVOICED", eChassisStatus.Invoice)
+        ' Boats are of a marine product type (FlagField2).
+        Dim lMarine As Long = TestDatabase.AddParam(typConnection, "PRODUCT_TYPE", "MARINE", 0)
+        Dim lRope As Long = FormulaTests.SeedProduct(typConnection, "ROPE"), lBoat As Long = FormulaTests.SeedProduct(typConnection, "BOAT")
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [FlagField2] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lMarine}}))
+        Assert.True(dbc.ExecSQL("UPDATE [Product] SET [ProductTypeID] = @Type WHERE [ID] = @ID", New Hashtable From {{"@Type", lMarine}, {"@ID", lBoat}}))
+        Dim typChassis As New cls_MFG_Chassis With {.Code = "CH-001", .Description = "Tandem chassis", .Active = 1, .StatusID = lInStockID}
+        Assert.True(clsMFGChassis.InsertMFG_Chassis(typChassis, typConnection))
+        Dim lChassisID As Long = CLng(dbc.GetDataSet("SELECT [ID] FROM [MFG_Chassis]").Tables(0).Rows(0)(0))
+        Dim typOrder As New cls_SalesOrder With {.NumField1 = lChassisID, .LastUserID = 1,
+            .SalesOrderLines = {New cls_SalesOrderLine With {.ID = 6, .ProductID = lRope}, New cls_SalesOrderLine With {.ID = 7, .ProductID = lBoat}}}
+        ' Chassis statuses and product types are cached for the process.
+        Dim hstTypes As Hashtable = CType(GetType(clsProduct_Cached).GetField("_hstProductType_byProduct", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Hashtable)
+        hstTypes.Clear()
+        clsParamVar.Reset(typConnection, "CHASSIS_STATUS")
+        Try
+            Assert.True(clsMFGChassis.UpdateChassisFromSalesOrder(typOrder, True, False, typConnection))
+        Finally
+            hstTypes.Clear()
+            clsParamVar.Reset(typConnection, "CHASSIS_STATUS")
+        End Try
+
+        Dim drwChassis As DataRow = dbc.GetDataSet("SELECT [StatusID], [ProductID], [SalesOrderLineID] FROM [MFG_Chassis]").Tables(0).Rows(0)
+        Assert.Equal(lInvoicedID & " " & lBoat & " 7", drwChassis(0).ToString & " " & drwChassis(1).ToString & " " & drwChassis(2).ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PropertySetLineIsAddedAndChangedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lViscosityID As Long = QATests.SaveMasterProperty(typConnection, "Viscosity", 1)
+        Dim lDensityID As Long = QATests.SaveMasterProperty(typConnection, "Density", 2)
+        Dim typSet As New cls_QA_PropertySet With {.Code = "PAINT", .Description = "Paint properties"}
+        typSet.Lines.Add(New cls_QA_PropertySetLine With {.LineNo = 1, .MasterPropertyID = lViscosityID, .DisplayOrder = 1})
+        Assert.True(clsQA_PropertySet.InsertQA_PropertySet(typSet, typConnection))
+
+        Assert.True(clsQA_PropertySetLine.InsertQA_PropertySetLine(New cls_QA_PropertySetLine With {.PropertySetID = typSet.ID, .LineNo = 2, .MasterPropertyID = lDensityID, .DisplayOrder = 2}, typConnection))
+        Dim typDensity As cls_QA_PropertySetLine = clsQA_PropertySet.GetQA_PropertySet(typSet.ID, typConnection).Lines.Single(Function(l) l.MasterPropertyID = lDensityID)
+        typDensity.DisplayOrder = 3
+        Assert.True(clsQA_PropertySetLine.UpdateQA_PropertySetLine(typDensity, typConnection))
+
+        Assert.Equal("1:1 2:3", String.Join(" ", clsQA_PropertySet.GetQA_PropertySet(typSet.ID, typConnection).Lines.Select(Function(l) l.LineNo & ":" & l.DisplayOrder)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CalendarPeriodIsAddedToAYearOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineID As Long = ProductionLineTests.SeedProductionLine(typConnection, "LINE1")
+        ProductionLineTests.SaveWeekCalendar(typConnection, lLineID)
+        Dim lYearID As Long = Assert.Single(clsMFGProductionLineCalendar.GetMFG_ProductionLineCalendarList(" WHERE [PeriodCode] = 'P01'", typConnection)).ProductionLineYearID
+
+        Assert.True(clsMFGProductionLineCalendar.InsertMFG_ProductionLineCalendar(New cls_MFG_ProductionLineCalendar With {.ProductionLineYearID = lYearID, .PeriodCode = "P99", .PeriodName = "Extra",
+            .PeriodStartDate = #2/1/2027#, .PeriodEndDate = #2/28/2027#, .DefaultDailyQty = 4, .DefaultDailyStages = 1}, typConnection))
+
+        Dim typExtra As cls_MFG_ProductionLineCalendar = clsMFGProductionLineCalendar.GetMFG_ProductionLineCalendar_ByYearID(lYearID, typConnection).Single(Function(c) c.PeriodCode = "P99")
+        Assert.Equal("Extra 2027-02-28 4", typExtra.PeriodName & " " & typExtra.PeriodEndDate.ToString("yyyy-MM-dd") & " " & typExtra.DefaultDailyQty)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub StaffEmployeeAndJobStepAreFoundByTheirIDs()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typStaff As New cls_FML_BatchCardStaffEmployee With {.BatchCardStaffID = 5, .EmployeeID = 9, .StartDateTime = #1/5/2027 6:00:00 AM#, .EndDateTime = #1/5/2027 2:00:00 PM#}
+        Assert.True(clsFML_BatchCardStaffEmployee.InsertFML_BatchCardStaffEmployee(typStaff, typConnection))
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewReleasedJob(typConnection, lFrame, lTube)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Dim lStepID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [MFG_JobProcess] WHERE [ProductID] = " & lTube).Tables(0).Rows(0)(0))
+        Dim lStaffID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_BatchCardStaffEmployee]").Tables(0).Rows(0)(0))
+
+        Dim typFound As cls_FML_BatchCardStaffEmployee = clsFML_BatchCardStaffEmployee.GetFML_BatchCardStaffEmployee(lStaffID, typConnection)
+        Assert.Equal("5 9 14:00", typFound.BatchCardStaffID & " " & typFound.EmployeeID & " " & typFound.EndDateTime.ToString("HH:mm"))
+        Dim typStep As cls_MFG_BOMProcess = New clsMFGJobProcess(typConnection).GetMFG_JobProcess(lStepID)
+        Assert.Equal(typJob.ID & " " & lTube, typStep.BOMID & " " & typStep.ProductID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
