@@ -148,4 +148,19 @@ Public Class ManufacturingRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub FinalCompletionOfAJobAllocatesWhatIsOutstandingOfItsSubstitutions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Of a job of 10, a substitution (type 1) of 5 has 2 allocated; a type 3 variance is not shared out.
+        Dim typJob As New cls_MFG_Job With {.Quantity = 10, .VarianceLines = {
+            New cls_MFG_JobVariance With {.ID = 1, .VariationType = 1, .ProductID = 4, .NewProductID = 5, .Quantity = 5, .AmountAllocated = 2},
+            New cls_MFG_JobVariance With {.ID = 2, .VariationType = 3, .ProductID = 6, .Quantity = 1}}}
+
+        Dim dtbAllocation As DataTable = New clsMFGJob(typConnection).PopulateDtsVarAllocate(typJob, 10, 10).Tables(0)
+
+        Dim drwLine As DataRow = Assert.Single(dtbAllocation.Rows.Cast(Of DataRow))
+        Assert.Equal("1 5 3 3", drwLine("ID").ToString & " " & drwLine("NewProductID").ToString & " " & CDec(drwLine("Outstanding")).ToString("0") & " " & CDec(drwLine("ThisAllocation")).ToString("0"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
