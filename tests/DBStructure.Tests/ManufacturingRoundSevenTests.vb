@@ -163,4 +163,21 @@ Public Class ManufacturingRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub QuestionOfASetLineIsFoundByItsSetAndLineNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLids As cls_QA_Question = QATests.SaveQuestion(typConnection, "LIDS")
+        Dim typLabels As cls_QA_Question = QATests.SaveQuestion(typConnection, "LABELS")
+        Dim typSet As New cls_QA_QuestionSet With {.Code = "PRETRIP", .Description = "Pre-trip", .ReferenceTypeID = eQA_ReferenceType.WorkCentreShiftStart}
+        typSet.Lines.Add(New cls_QA_QuestionSetLine With {.LineNo = 1, .QuestionID = typLids.ID})
+        typSet.Lines.Add(New cls_QA_QuestionSetLine With {.LineNo = 2, .QuestionID = typLabels.ID})
+        Assert.True(clsQA_QuestionSet.InsertQA_QuestionSet(typSet, typConnection))
+
+        ' The clause a device's pre-trip answer is matched with (clsDataEvent.PopulatePreTripAnswers).
+        Dim typLine As cls_QA_QuestionSetLine = clsQA_QuestionSetLine.GetQA_QuestionSetLine(" WHERE [QuestionSetID] = " & CStr(typSet.ID) & " AND [LineNo] = 2", typConnection)
+
+        Assert.Equal(typLabels.ID, typLine.QuestionID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
