@@ -540,7 +540,15 @@ Public Class StandInCommand
             If iFirstStar >= 0 AndAlso k > iLastStar Then iColumn = iCount - (lst.Count - k)
             If (iFirstStar >= 0 AndAlso k >= iFirstStar AndAlso k <= iLastStar) OrElse iColumn < 0 OrElse iColumn >= iCount OrElse lst(k) Is Nothing Then Continue For
             Dim sType As String = lst(k)
-            If sType.StartsWith("@probe ") Then
+            If sType.StartsWith("@case ") Then
+                ' Text in every result: NVARCHAR; else SQLite's own typing.
+                Dim bText As Boolean = True
+                For Each sPart In sType.Substring(6).Split("|"c)
+                    If sPart.StartsWith("@probe ") Then sPart = asProbe(CInt(sPart.Substring(7)))
+                    If ClrType(sPart) IsNot GetType(String) Then bText = False
+                Next
+                sType = If(bText, "NVARCHAR", Nothing)
+            ElseIf sType.StartsWith("@probe ") Then
                 sType = asProbe(CInt(sType.Substring(7)))
             ElseIf sType.StartsWith("@function ") Then
                 Dim sDefinition As String = Database.RoutineDefinition(sType.Substring(10))

@@ -721,6 +721,9 @@ Friend Module TSqlBatch
     Private Function TermType(lstTerm As List(Of Token), bColumn As Boolean, lstProbe As List(Of List(Of Token))) As String
         Dim iFirst = NextSignificant(lstTerm, -1)
         Dim iOpen = lstTerm.FindIndex(Function(t) t.IsSymbol("("))
+        ' A lone text literal is VARCHAR in SQL Server; SQLite gives it no type when the result has no rows.
+        If lstTerm(iFirst).Kind = TokenKind.Text AndAlso iFirst = PrevSignificant(lstTerm, lstTerm.Count) Then Return "VARCHAR"
+        If lstTerm(iFirst).IsWord("CASE") Then Return CaseType(lstTerm, iFirst, lstProbe)
         If iOpen < 0 Then
             If Not bColumn OrElse lstTerm(iFirst).Text.StartsWith("@") OrElse Not (lstTerm(iFirst).Kind = TokenKind.Name OrElse lstTerm(iFirst).Kind = TokenKind.Word) Then Return Nothing
             lstProbe.Add(lstTerm)
@@ -752,6 +755,37 @@ Friend Module TSqlBatch
             Return "@function " & TSqlRoutines.ReadName(lstTerm, iName)
         End If
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' A CASE whose every result (THEN, ELSE) is a text literal or a column: "@case " and their types joined by "|", which
+    ''' ColumnTypeNames makes NVARCHAR when all are text (SQL Server's type for it, which SQLite gives no result without rows).
+    ''' </summary>
+    Private Function CaseType(lstTerm As List(Of Token), iCase As Integer, lstProbe As List(Of List(Of Token))) As String
+        Dim iProbes As Integer = lstProbe.Count
+        Dim lstTypes As New List(Of String)
+        Dim iNested As Integer = 0, iDepth As Integer = 0, iBranch As Integer = -1
+        For j As Integer = iCase To lstTerm.Count - 1
+            If lstTerm(j).IsSymbol("(") Then iDepth += 1
+            If lstTerm(j).IsSymbol(")") Then iDepth -= 1
+            If lstTerm(j).IsWord("CASE") Then iNested += 1
+            Dim bEnd As Boolean = lstTerm(j).IsWord("END") AndAlso iNested = 1
+            If lstTerm(j).IsWord("END") Then iNested -= 1
+            If iNested <> 1 OrElse iDepth <> 0 Then If Not bEnd Then Continue For
+            If iBranch >= 0 AndAlso (bEnd OrElse lstTerm(j).IsWord("WHEN", "ELSE")) Then
+                Dim lstBranch = lstTerm.GetRange(iBranch, j - iBranch)
+                Dim iStart = NextSignificant(lstBranch, -1)
+                Dim sType As String = Nothing
+                If iStart >= 0 AndAlso TermEnd(lstBranch, iStart) = PrevSignificant(lstBranch, lstBranch.Count) Then sType = TermType(lstBranch.GetRange(iStart, lstBranch.Count - iStart), True, lstProbe)
+                If sType Is Nothing OrElse sType.StartsWith("@case ") Then lstProbe.RemoveRange(iProbes, lstProbe.Count - iProbes) : Return Nothing
+                lstTypes.Add(sType)
+                iBranch = -1
+            End If
+            If lstTerm(j).IsWord("THEN", "ELSE") Then iBranch = j + 1
+            If bEnd Then Exit For
+        Next
+        If lstTypes.Count = 0 Then Return Nothing
+        Return "@case " & String.Join("|", lstTypes)
     End Function
 
     ''' <summary>
