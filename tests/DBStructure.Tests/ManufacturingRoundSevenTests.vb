@@ -107,7 +107,8 @@ Public Class ManufacturingRoundSevenTests
         Assert.True(clsQA_PropertySet.InsertQA_PropertySet(typSet, typConnection))
 
         Assert.True(clsQA_PropertySetLine.InsertQA_PropertySetLine(New cls_QA_PropertySetLine With {.PropertySetID = typSet.ID, .LineNo = 2, .MasterPropertyID = lDensityID, .DisplayOrder = 2}, typConnection))
-        Dim typDensity As cls_QA_PropertySetLine = clsQA_PropertySet.GetQA_PropertySet(typSet.ID, typConnection).Lines.Single(Function(l) l.MasterPropertyID = lDensityID)
+        Dim typDensity As cls_QA_PropertySetLine = clsQA_PropertySetLine.GetQA_PropertySetLine(" WHERE [PropertySetID] = " & typSet.ID & " AND [LineNo] = 2", typConnection)
+        Assert.Equal(lDensityID, typDensity.MasterPropertyID)
         typDensity.DisplayOrder = 3
         Assert.True(clsQA_PropertySetLine.UpdateQA_PropertySetLine(typDensity, typConnection))
 
@@ -177,6 +178,90 @@ Public Class ManufacturingRoundSevenTests
         Dim typLine As cls_QA_QuestionSetLine = clsQA_QuestionSetLine.GetQA_QuestionSetLine(" WHERE [QuestionSetID] = " & CStr(typSet.ID) & " AND [LineNo] = 2", typConnection)
 
         Assert.Equal(typLabels.ID, typLine.QuestionID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProcedureLinesAreTakenOntoABatchCardInLineOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+        Dim lProductType As Long = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.Product, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim lFreeCommentType As Long = CLng(clsProcedureLineTypeVar.GetValue(eProcedureLineType.FreeComment, typConnection, ManageParameters.ReturnTypes.ID))
+        Dim typProcedure As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2}
+        typProcedure.ProcedureLines = {New cls_FML_ProcedureLine With {.LineNumber = 1, .LineTypeID = lProductType, .ProductID = lResin, .Quantity = 60},
+                                       New cls_FML_ProcedureLine With {.LineNumber = 2, .LineTypeID = lFreeCommentType, .Description = "Check the colour"}}
+        Assert.True(clsProcedure.InsertFML_Procedure(typProcedure, typConnection))
+
+        Dim arrLines() As cls_FML_BatchCardProcLine = clsBatchCardProcLine.GetBatchCardProcLines(typProcedure.ID, typConnection)
+
+        Assert.Equal({"1 " & lResin & " 60 ", "2 0 0 Check the colour"}, arrLines.Select(Function(l) l.LineNumber & " " & l.ProductID & " " & l.Quantity & " " & l.Description).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TimeCardLockOfAWorkCentreShiftIsTheShiftsDayAndNamesIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLockType As Long = TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "TIMECARD", 189)
+        Dim sReference As String = ""
+
+        Dim typLock As cls_RecordLock = clsFML_BatchCardStaff.GetLockDetails(#1/5/2027 10:00:00 PM#, New cls_MFG_WorkCentre With {.ID = 4, .Code = "MIX1"}, New cls_Shift With {.ID = 2, .Code = "NIGHT"}, typConnection, sReference)
+
+        Assert.Equal(lLockType & " 4 2 2027-01-05 00:00", typLock.RefTypeID & " " & typLock.ReferenceID & " " & typLock.ReferenceID_2 & " " & typLock.ReferenceDate.ToString("yyyy-MM-dd HH:mm"))
+        Assert.StartsWith("MIX1, Shift NIGHT starting ", sReference)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnswerLinesOfAPreTripAnswerAreSavedUnderIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typAnswer As New cls_QA_Answer With {.ID = 12}
+        typAnswer.AnswerLines.Add(New cls_QA_AnswerLine With {.LineNo = 1, .QuestionID = 5, .AnswerValue = 1})
+        typAnswer.AnswerLines.Add(New cls_QA_AnswerLine With {.LineNo = 2, .QuestionID = 6, .AnswerValue = 0, .GPSAnswerValue = 1})
+
+        ' The caller saves the answer and its lines in one transaction.
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsQA_AnswerLine.SavePreTripAnswerLines(typAnswer, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+
+        Dim dtLines As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [PreTripAnswerID], [QuestionID], [AnswerValue], [GPSAnswerValue] FROM [QA_AnswerLine] ORDER BY [LineNo]").Tables(0)
+        Assert.Equal({"12 5 1 -1", "12 6 0 1"}, dtLines.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PropertyValuesAreListedByClauseWithTheirLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lViscosityID As Long = QATests.SaveMasterProperty(typConnection, "Viscosity", 1)
+        Dim lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
+        For Each lProduct As Long In {lResin, lSolvent}
+            Dim typValue As New cls_QA_PropertyValue With {.ProductID = lProduct}
+            typValue.Lines.Add(New cls_QA_PropertyValueLine With {.LineNo = 1, .MasterPropertyID = lViscosityID, .ValueNumber = 400 + lProduct, .ValueText = "cP"})
+            Assert.True(clsQA_PropertyValue.SaveQAPropertyValue(typValue, typConnection))
+        Next
+
+        Dim lstValues As List(Of cls_QA_PropertyValue) = clsQA_PropertyValue.GetQA_PropertyValues(" WHERE [ProductID] = " & lSolvent, typConnection)
+
+        Dim typSolvent As cls_QA_PropertyValue = Assert.Single(lstValues)
+        Assert.Equal(400 + lSolvent, CLng(Assert.Single(typSolvent.Lines).ValueNumber))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BatchCardPlanIsDeletedOnItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWorkCentreID, lShiftID As Long
+        Dim lCardID As Long = PlanningTests.SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
+        For Each iHour As Integer In {8, 13}
+            Assert.True(clsBatchCardPlan.InsertFML_BatchCardPlan(New cls_FML_BatchCardPlan With {.BatchCardID = lCardID, .WarehouseID = 3, .WorkCentreID = lWorkCentreID, .ShiftID = lShiftID,
+                                                                 .BatchDateTime = #1/4/2027#.AddHours(iHour), .ShiftStartDate = #1/4/2027#, .DurationHours = 1, .Quantity = 100}, typConnection))
+        Next
+        Dim typFirst As cls_FML_BatchCardPlan = clsBatchCardPlan.GetFML_BatchCardPlans(lCardID, typConnection).Single(Function(p) p.BatchDateTime.Hour = 8)
+
+        Assert.True(clsBatchCardPlan.Delete_FML_BatchCardPlan(typFirst, typConnection))
+
+        Assert.Equal(13, Assert.Single(clsBatchCardPlan.GetFML_BatchCardPlans(lCardID, typConnection)).BatchDateTime.Hour)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
