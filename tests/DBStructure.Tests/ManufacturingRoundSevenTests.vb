@@ -265,4 +265,48 @@ Public Class ManufacturingRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub NewVersionOfAFormulaRetiresTheOldWithItsProcedureAndTakesItsProduct()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT")
+        Dim typOld As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        Assert.True(clsFormula.InsertFML_Formula(typOld, False, typConnection))
+        Assert.True(clsProcedure.InsertFML_Procedure(New cls_FML_Procedure With {.FormulaID = typOld.ID, .Hours = 1}, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [FormulaID] = @F WHERE [ID] = @P", New Hashtable From {{"@F", typOld.ID}, {"@P", lPaint}}))
+
+        Dim typNew As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint, version 2", .DefaultEntry = 1, .BaseQty = 100, ._OriginalID = typOld.ID, ._MakeOldInactive = True}
+        Assert.True(clsFormula.InsertFML_Formula(typNew, False, typConnection))
+
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.Equal("0 0", String.Join(" ", dbc.GetDataSet("SELECT [Active], [DefaultEntry] FROM [FML_Formula] WHERE [ID] = " & typOld.ID).Tables(0).Rows(0).ItemArray))
+        Assert.Equal(0L, CLng(dbc.GetDataSet("SELECT [Active] FROM [FML_Procedure] WHERE [FormulaID] = " & typOld.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal(typNew.ID, CLng(dbc.GetDataSet("SELECT [FormulaID] FROM [Product] WHERE [ID] = " & lPaint).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub NewIssueOfAProcedureAndNewRoutingRetireTheOldOnes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFormula As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100}
+        Assert.True(clsFormula.InsertFML_Formula(typFormula, False, typConnection))
+        Dim typFirst As New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 1}
+        Assert.True(clsProcedure.InsertFML_Procedure(typFirst, typConnection))
+        Dim lTable As Long = FormulaTests.SeedProduct(typConnection, "TABLE")
+        Dim typBOM As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        Dim typOldRouting As New cls_MFG_RoutingDetail With {.BOMID = typBOM.ID, .BatchSize = 1, .BudgetHours = 3}
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typOldRouting, typConnection))
+
+        Assert.True(clsProcedure.InsertFML_Procedure(New cls_FML_Procedure With {.FormulaID = typFormula.ID, .Hours = 2, ._OriginalID = typFirst.ID, ._MakeOldInactive = True}, typConnection))
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(New cls_MFG_RoutingDetail With {.BOMID = typBOM.ID, .BatchSize = 1, .BudgetHours = 2, ._OriginalID = typOldRouting.ID, ._MakeOldInactive = True}, typConnection))
+
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.Equal("0 1", String.Join(" ", dbc.GetDataSet("SELECT [Active] FROM [FML_Procedure] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Assert.Equal("0 1", String.Join(" ", dbc.GetDataSet("SELECT [Active] FROM [MFG_RoutingDetail] ORDER BY [ID]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        ' The only messages are the two questions whether the new issue and the new routing are the defaults.
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory()
+        Assert.Equal({"clsProcedure_1", "clsRoutingDetail_1"}, Text.RegularExpressions.Regex.Matches(sHistory, "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d (\S+)", Text.RegularExpressions.RegexOptions.Multiline).Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value.Trim()).ToArray)
+    End Sub
+
 End Class
