@@ -119,7 +119,7 @@ Public Class clsPrintObject
                     Case Else
                         ctlXtraGridToReport.Landscape = False
                 End Select
-                ctlXtraGridToReport.PrintXtraGrid(True)
+                Return ctlXtraGridToReport.PrintXtraGrid(True)
 
             Else
 

@@ -179,6 +179,7 @@ Public Class clsXtraGridToReport
             printTool.PreviewForm.PrintBarManager.LargeIcons = True
 
             printTool.ShowPreviewDialog()
+            Return True
 
         Catch ex As Exception
             ' Errors are reported through the handler and not rethrown to the caller.
