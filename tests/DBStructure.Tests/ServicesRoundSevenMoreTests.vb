@@ -52,4 +52,92 @@ Public Class ServicesRoundSevenMoreTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    ''' <summary>A support note's line and follow-up entry, each added alone, are edited in place (the note's own save replaces them instead).</summary>
+    <Fact>
+    Public Sub ASupportNotesLineAndFollowUpAddedAloneAreEditedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsSupportLine.InsertSupportLine(New cls_SupportLine With {.SupportNoteID = 5, .LineType = ICS_Enums.eSupportLineType.ACTUAL, .TransactionDate = #2026-03-02#, .LineDetail = "Install", .Hours = 2, .Rate = 100, .Extension = 200}, typConnection))
+        Assert.True(clsSupportFollowUpHistory.InsertSupportFollowUpHistory(New cls_SupportFollowUpHistory With {.SupportNoteID = 5, .FollowUpDate = #2026-03-09#, .FollowUpDescription = "Call back"}, typConnection))
+
+        Dim typLine As cls_SupportLine = clsSupportLine.Populate_SupportLine(clsSupportLine.GetSupportLines(5, ICS_Enums.eSupportLineType.ACTUAL, typConnection), ICS_Enums.eSupportLineType.ACTUAL, typConnection)
+        typLine.Hours = 3
+        typLine.Extension = 300
+        Assert.True(clsSupportLine.UpdateSupportLine(typLine, typConnection))
+        Dim typFollowUp As cls_SupportFollowUpHistory = clsSupportFollowUpHistory.Populate_SupportFollowUpHistory(clsSupportFollowUpHistory.GetSupportFollowUpHistory(5, typConnection), typConnection)
+        typFollowUp.FollowUpDate = #2026-03-16#
+        Assert.True(clsSupportFollowUpHistory.UpdateSupportFollowUpHistory(typFollowUp, typConnection))
+
+        Dim typLineRead As cls_SupportLine = clsSupportLine.Populate_SupportLine(clsSupportLine.GetSupportLines(5, ICS_Enums.eSupportLineType.ACTUAL, typConnection), ICS_Enums.eSupportLineType.ACTUAL, typConnection)
+        Assert.Equal({"Install", "3", "300"}, {typLineRead.LineDetail, CStr(typLineRead.Hours), CStr(typLineRead.Extension)})
+        Dim tblFollowUps As DataTable = clsSupportFollowUpHistory.GetSupportFollowUpHistory(5, typConnection).Tables(0)
+        Assert.Equal(1, tblFollowUps.Rows.Count)
+        Assert.Equal({#2026-03-16#.ToString, "Call back"}, {CDate(tblFollowUps.Rows(0)("FollowUpDate")).ToString, tblFollowUps.Rows(0)("FollowUpDescription").ToString})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>An import task's exception added alone is edited in place.</summary>
+    <Fact>
+    Public Sub ATasksExceptionAddedAloneIsEditedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTaskException.InsertTaskException(New cls_TaskException With {.TaskHeaderID = 8, .FileLineNo = 12, .Exception = "Unknown product"}, typConnection))
+
+        Dim typException As cls_TaskException = clsTaskException.GetTaskException(" WHERE [TaskHeaderID] = 8", typConnection)
+        typException.Exception = "Unknown product P7"
+        Assert.True(clsTaskException.UpdateTaskException(typException, typConnection))
+
+        Dim typRead As cls_TaskException = clsTaskException.GetTaskException(typException.ID, typConnection)
+        Assert.Equal({"12", "Unknown product P7"}, {CStr(typRead.FileLineNo), typRead.Exception})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A task schedule's day and time added alone is edited in place.</summary>
+    <Fact>
+    Public Sub AScheduleDayTimeAddedAloneIsEditedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTaskScheduleDayTime.InsertTaskScheduleDayTime(New cls_TaskScheduleDayTime With {.TaskScheduleID = 4, .SchedDay = 15, .DayOfWeek = DayOfWeek.Monday, .TimeFrom = "08:00", .TimeTo = "09:00"}, typConnection))
+
+        Dim typDayTime As cls_TaskScheduleDayTime = clsTaskScheduleDayTime.GetTaskScheduleDayTime(" WHERE [TaskScheduleID] = 4", typConnection)
+        typDayTime.TimeTo = "10:30"
+        Assert.True(clsTaskScheduleDayTime.UpdateTaskScheduleDayTime(typDayTime, typConnection))
+
+        Dim typRead As cls_TaskScheduleDayTime = clsTaskScheduleDayTime.GetTaskScheduleDayTime(typDayTime.ID, typConnection)
+        Assert.Equal({"15", "08:00", "10:30"}, {CStr(typRead.SchedDay), typRead.TimeFrom, typRead.TimeTo})
+        Assert.Equal(DayOfWeek.Monday, typRead.DayOfWeek)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A product's reporting group link added alone is read, moved to another group and removed.</summary>
+    <Fact>
+    Public Sub AProductsReportingGroupLinkAddedAloneIsMovedAndRemoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lRetailID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_REPORTING_GROUP", "RETAIL", 0)
+        Dim lTradeID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_REPORTING_GROUP", "TRADE", 0)
+        Assert.True(clsProdReportGroup.InsertProdReportGroup(New cls_ProdReportGroup With {.ProductID = 31, .GroupID = lRetailID}, typConnection))
+
+        Dim typLink As cls_ProdReportGroup = clsProdReportGroup.GetProdReportGroup(" WHERE [ProductID] = 31", typConnection)
+        Assert.Equal(lRetailID, typLink.GroupID)
+        typLink.GroupID = lTradeID
+        Assert.True(clsProdReportGroup.UpdateProdReportGroup(typLink, typConnection))
+        Assert.Equal({"TRADE"}, clsProdReportGroup.GetProductGroups(31, typConnection).ToTable.Rows.Cast(Of DataRow).Select(Function(r) r("GroupCode").ToString).ToArray)
+
+        Assert.True(clsProdReportGroup.DeleteProdReportGroup(typLink.ID, typConnection))
+        Assert.Equal(0, clsProdReportGroup.GetProductGroups(31, typConnection).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A reprint audit entry added alone is found as the document's latest reprint and its count edited in place.</summary>
+    <Fact>
+    Public Sub AReprintAuditEntryAddedAloneIsFoundForItsDocumentAndEditedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsRePrintAuditLog.InsertRePrintAuditLog(New cls_RePrintAuditLog With {.ReportItem = enumICSFormsReportItem.Consignment, .ReferenceID = 44, .ManualReason = "Torn", .UserID = 2, .AuthorisationUserID = 3, .PrintCount = 1}, typConnection))
+
+        Dim typEntry As cls_RePrintAuditLog = clsRePrintAuditLog.GetRePrintAuditLog(enumICSFormsReportItem.Consignment, 44, typConnection)
+        typEntry.PrintCount = 2
+        Assert.True(clsRePrintAuditLog.UpdateRePrintAuditLog(typEntry, typConnection))
+
+        Dim typRead As cls_RePrintAuditLog = clsRePrintAuditLog.GetRePrintAuditLog(typEntry.ID, typConnection)
+        Assert.Equal({"Torn", "2", "3"}, {typRead.ManualReason, CStr(typRead.PrintCount), CStr(typRead.AuthorisationUserID)})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
