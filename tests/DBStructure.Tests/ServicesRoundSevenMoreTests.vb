@@ -140,4 +140,26 @@ Public Class ServicesRoundSevenMoreTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A sample file read for its layout (FileToDatasetAndXSD, schema only): its rows and the schema of its columns, with the file listed as converted.</summary>
+    <Fact>
+    Public Sub ASampleCsvFileIsReadWithTheSchemaOfItsColumns()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sIncoming As String = Path.Combine(Path.GetTempPath(), "DataMapSample-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sIncoming)
+        File.WriteAllLines(sIncoming & "orders.csv", {"OrderNo,Customer,Qty", "SO1,ACME,2", "SO2,BOLT,1"})
+        Dim lstAdded As New List(Of clsResult), lstErrors As New List(Of clsResult)
+        Dim sSchema As String = ""
+
+        Dim dsSample As DataSet = New cls_DataMap().FileToDatasetAndXSD(typConnection, New FileInfo(sIncoming & "orders.csv"), Nothing, True, "", "", sIncoming, "", lstAdded, lstErrors, True, sSchema, "")
+
+        Assert.Equal({"SO1 ACME 2", "SO2 BOLT 1"}, dsSample.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("OrderNo") & " " & r("Customer") & " " & r("Qty")).ToArray())
+        For Each sColumn In {"OrderNo", "Customer", "Qty"}
+            Assert.Contains("name=""" & sColumn & """", sSchema)
+        Next
+        Assert.Equal({"OK file converted to DataSet."}, lstAdded.Select(Function(x) x.Message).ToArray())
+        Assert.Empty(lstErrors)
+        Directory.Delete(sIncoming, True)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
