@@ -162,4 +162,33 @@ Public Class ServicesRoundSevenMoreTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>
+    ''' With the e-mail template group's CLOUD_EMAIL default on Yes, a preview's options are made for cloud sending: the system's
+    ''' mail server and the signed-in user's address; with it off, only the flag is cleared.
+    ''' </summary>
+    <Fact>
+    Public Sub APreviewsOptionsCarryTheCloudSendingSettingsWhenCloudEmailIsOn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test')"))
+        typConnection.chlHandler.UserID = db.Identity
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SYS_PREFERENCES', 'SMTP_SERVER', 'Mail server', 'smtp.example.test')"))
+        clsEmailServer.Initialise(typConnection, True)
+        Dim typOff As Print_Preview.PrintingOptions = Nothing
+        Assert.False(clsPrintingOption.SetCloudEmailPrintingOptions(typOff, typConnection))
+        Assert.False(typOff.EmailSend.IsCloudEmail)
+
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "EMAIL_TEMPLATE", 0)
+        clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'CLOUD_EMAIL', 'Cloud e-mail', @Group, 1)", New Hashtable From {{"@Group", lGroupID}}))
+        Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "CLOUD_EMAIL", .DefaultID = clsYesNoVar.Yes(typConnection)}, typConnection))
+        Dim typOn As Print_Preview.PrintingOptions = Nothing
+        Assert.True(clsPrintingOption.SetCloudEmailPrintingOptions(typOn, typConnection))
+
+        Assert.True(typOn.EmailSend.IsCloudEmail)
+        Assert.Equal({"smtp.example.test", "anna@example.test"}, {typOn.EmailSend.SMTPServer, typOn.EmailSend.UserEmail})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        clsEmailServer.Initialise(TestDatabase.Connect(), True)
+    End Sub
+
 End Class
