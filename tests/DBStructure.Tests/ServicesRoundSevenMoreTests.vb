@@ -24,6 +24,27 @@ Public Class ServicesRoundSevenMoreTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>The layout-only grid print (PrintXtraGridDevExpress) previews the grid's listing and answers True.</summary>
+    <Fact>
+    Public Sub AGridPrintedThroughItsLayoutOnlyCallIsPreviewed()
+        Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
+        Dim grdList As New ICSGrid.XtraDBGrid
+        CType(grdList.MainView, ICSGrid.XtraDBGridView).Columns.AddVisible("Code").Width = 120
+        Dim tblList As New DataTable("List")
+        tblList.Columns.Add("Code")
+        tblList.Rows.Add("P7")
+        grdList.DataSource = New DataView(tblList)
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        ServicesPrintTests.PreviewMarkups(Sub() bPrinted = New clsPrintObject().PrintXtraGridDevExpress(New Windows.Forms.Form With {.Text = "Products"}, grdList, ICS_Enums.enumPaperLayoutType.PL_Landscape, typConnection, "Active only"), iPreviews)
+
+        Assert.True(bPrinted)
+        Assert.Equal(1, iPreviews)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>
     ''' The purchase order's preview offers its mail from the order's template: the subject and file name carry the order
     ''' number, and with no supplier address of the template's type the creditor's default address receives it.
