@@ -187,7 +187,7 @@ Public Class clsPrintObject
             Dim objPreview As New Print_Preview.PrintPreview(False)
             Dim sReportXML As String = ""
             Dim sTitle As String = ""
-            Dim rePercent As New System.Text.RegularExpressions.Regex("(\(\d{1-2}\))", Text.RegularExpressions.RegexOptions.ExplicitCapture)
+            Dim rePercent As New System.Text.RegularExpressions.Regex("(\(\d{1,2}\))", Text.RegularExpressions.RegexOptions.ExplicitCapture)
             Dim printOptions As New Print_Preview.PrintingOptions
             Dim sSort As String = ""
             Dim dvwData As DataView
