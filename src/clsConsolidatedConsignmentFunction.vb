@@ -828,7 +828,7 @@ skilets:
 						With line
 							.Reference = GetParentLineReferenceText(typChildCon.Consignment_Reference, typConnection) & objLastConLine.LineNumber.ToString
 							.ProductID = objLastConLine.ProductID
-							.Description = objLastConLine.Description
+							.Description = objLastConLine.Description & "-" & typChildCon.SenderName
 							.CommodityID = objLastConLine.CommodityID
 							.Items = objLastConLine.Items
 							.Pallets = objLastConLine.Pallets

@@ -1176,7 +1176,7 @@ Public Class clsPrintManifest
             ' The load plan needs both the Unloaded status and the PRINT_LOAD_PLAN default. The
             ' SPA setting does not change this choice.
             If CType(_eManifestStatus, e_ManifestStatus) = e_ManifestStatus.Unloaded Then
-                If Val(_typManifestDefaults(typConnection).GetValue("PRINT_LOAD_PLAN", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.Code)) Then
+                If Val(_typManifestDefaults(typConnection).GetValue("PRINT_LOAD_PLAN", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                     bPrintLoadPlan = True
                 End If
             End If
@@ -2540,7 +2540,7 @@ Public Class clsPrintManifest
             ' The status returned is compared with the parameter ID that maps to the Unloaded enum
             ' code, not with the enum value itself.
             If eManifestStatus = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", CInt(e_ManifestStatus.Unloaded), ManageParameters.ReturnTypes.NumField1, False) Then
-                If Val(_typManifestDefaults(typConnection).GetValue("PRINT_LOAD_PLAN", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.Code)) Then
+                If Val(_typManifestDefaults(typConnection).GetValue("PRINT_LOAD_PLAN", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = Val(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                     bPrintLoadPlan = True
                 End If
             End If

@@ -399,7 +399,7 @@ Public Class cls_DWZ_Builder
                     If fld.FieldAlias.ToLower = typFieldToCheck.FieldAlias.ToLower Then
                         iIncrement = iIncrement + 1
                         typFieldToCheck.FieldAlias &= iIncrement.ToString
-                        CheckFieldAliasIsValid(fld, iIncrement)
+                        CheckFieldAliasIsValid(typFieldToCheck, iIncrement)
                     End If
                 End If
             Next
@@ -643,7 +643,7 @@ Public Class cls_DWZ_Builder
                         ' "1" is added each time there is a clash. For example, "Orders" becomes
                         ' "Orders1", and after another clash "Orders11".
                         typViewToCheck.ViewAlias &= "1"
-                        CheckViewAliasIsValid(pVw)
+                        CheckViewAliasIsValid(typViewToCheck)
                     End If
                 End If
             Next

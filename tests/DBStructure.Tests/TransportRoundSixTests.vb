@@ -187,7 +187,7 @@ Public Class TransportRoundSixTests
             typEdited.ConsignmentLines(0).Description = "Crates"
             Assert.True(clsConsignment.UpdateConsignment(typEdited, typConnection), typConnection.chlHandler.GetMessageHistory())
 
-            Assert.Equal("Crates|55|2", TransportLastJobsTests.Rows(typConnection, "SELECT L.[Description], L.[Weight], (SELECT COUNT(*) FROM [TMS_CNItemLine] I WHERE I.[ConsignmentLineID] = L.[ID]) FROM [TMS_ConsignmentLine] L WHERE L.[ConsignmentID] = " & typParent.ID))
+            Assert.Equal("Crates-Acme|55|2", TransportLastJobsTests.Rows(typConnection, "SELECT L.[Description], L.[Weight], (SELECT COUNT(*) FROM [TMS_CNItemLine] I WHERE I.[ConsignmentLineID] = L.[ID]) FROM [TMS_ConsignmentLine] L WHERE L.[ConsignmentID] = " & typParent.ID))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             TransportJobsTests.ClearStatusLists()

@@ -1,0 +1,85 @@
+Imports DBConnector
+
+''' <summary>Transport jobs of round seven: the designer's aliases after fields and views are removed and added again, and a manifest's load plan.</summary>
+Public Class TransportRoundSevenTests
+
+    ''' <summary>
+    ''' The designer renames a field or view whose alias is taken (CheckFieldAliasIsValid, CheckViewAliasIsValid). After the first of
+    ''' two "Name" fields is removed and added again, the list reads Name1, Name; a third "Name" must not come back as Name1, nor, in the same way, a third
+    ''' TMS_Depot view as TMS_Depot1.
+    ''' </summary>
+    <Fact>
+    Public Sub ThirdFieldOrViewOfANameTakesAnAliasNoneHasAfterTheFirstWasRemovedAndAddedAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBuilder As New cls_DWZ_Builder(typConnection)
+        Dim dicNodes As New Dictionary(Of String, Windows.Forms.TreeNode)
+        For Each sView As String In {"TMS_Driver", "TMS_Depot", "SenderReceiver"}
+            Dim typView As cls_DWZ_Builder_View = typBuilder.AddView(sView)
+            typView.JoinType = cls_DWZ_Builder_View.eJoinType.None
+            dicNodes(typView.ViewAlias) = New Windows.Forms.TreeNode(typView.ViewAlias)
+            dicNodes(typView.ViewAlias).Nodes.Add("Name").Tag = New cls_DWZ_Builder.nodeExtraInfo With {.SQLDataType = cls_DWZ_Builder_Field.enumSQLDataType.nVarChar}
+        Next
+        Dim Node As Func(Of String, Windows.Forms.TreeNode) = Function(sView) dicNodes(sView).Nodes(0)
+        Assert.True(typBuilder.AddField(Node("TMS_Driver")))
+        Assert.True(typBuilder.AddField(Node("TMS_Depot")))
+        Assert.True(typBuilder.RemoveField(Node("TMS_Driver")))
+        Assert.True(typBuilder.AddField(Node("TMS_Driver")))
+        Assert.True(typBuilder.AddField(Node("SenderReceiver")))
+        Assert.Equal({"Name1", "Name", "Name12"}, typBuilder.Fields.Select(Function(f) f.FieldAlias).ToArray())
+
+        typBuilder.AddView("TMS_Depot").JoinType = cls_DWZ_Builder_View.eJoinType.None
+        Dim typFirstDepot As cls_DWZ_Builder_View = typBuilder.Views(1)
+        Assert.True(typBuilder.RemoveView(typFirstDepot))
+        typBuilder.AddView("TMS_Depot")
+        typBuilder.AddView("TMS_Depot")
+        Assert.Equal({"TMS_Driver", "SenderReceiver", "TMS_Depot1", "TMS_Depot", "TMS_Depot11"}, typBuilder.Views.Select(Function(v) v.ViewAlias).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>The manifest defaults (clsPrintManifest._typManifestDefaults) are kept for the process from the first database that reads them.</summary>
+    Private Shared Sub ForgetManifestDefaults(typConnection As clsConnectionVars)
+        GetType(clsPrintManifest).GetField("_typClientPref", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
+        clsParamVar.Reset(typConnection, "MANIFEST_STATUS")
+    End Sub
+
+    ''' <summary>
+    ''' An unloaded line-haul manifest, with the MANIFEST default PRINT_LOAD_PLAN set to Yes (its DefaultID the YESNO Yes row, as every
+    ''' other Yes/No default), prints as a load plan (PrintManifest, PrintManifestICSForm, GetManifestHeader): the load plan's header.
+    ''' </summary>
+    <Fact>
+    Public Sub UnloadedManifestPrintsAsALoadPlanWhenTheDefaultSaysYes()
+        Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
+        ForgetManifestDefaults(typConnection)
+        ' A page with no header breaks the preview; kept in ErrorException, not shown in a box.
+        Print_Preview.PrintPreview.SuppressErrors = True
+        Try
+            TestDatabase.AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", TestDatabase.AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
+            Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "MANIFEST", 0)
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'PRINT_LOAD_PLAN', 'Print load plan', @p0, 1)", lGroupID)
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'PRINT_LOAD_PLAN', @p1)", lGroupID, clsYesNoVar.Yes(typConnection))
+            Dim lFrom As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
+            Dim lTo As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')")
+            Dim lManifestID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered], [EstStartDateTime], [EstFinishDateTime], [FromDepotID], [ToDepotID], [StatusID]) VALUES ('M100', '2026-08-03', '2026-08-03T06:00:00', '2026-08-03T18:00:00', @p0, @p1, @p2)",
+                                                                 lFrom, lTo, TestDatabase.AddParam(typConnection, "MANIFEST_STATUS", "UNLOADED", e_ManifestStatus.Unloaded))
+            Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [SenderName], [ReceiverName], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN100', '', 'Acme Foods', 'Corner Store', '', '', '', '', '')")
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (@p0, @p1)", lManifestID, lConsignmentID)
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Description], [Items], [Weight]) VALUES (@p0, 'Cartons', 3, 40)", lConsignmentID)
+            ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "LoadPlanLineHaulHeader", "<REPORT WIDTH=""297"" HEIGHT=""210""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Load plan %ManifestNumber% %FromDepotName% %ToDepotName%</LABEL>", 20)
+            ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "ManifestLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Consignment_Number% %FreightDesc% %Items_Integer%</LABEL>", 8)
+            ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "ManifestFooter", "</REPORT>", 20)
+
+            Dim iPreviews As Integer
+            Dim sPage As String = Assert.Single(ServicesPrintTests.PreviewMarkups(Sub() clsPrintManifest.PrintManifest(lManifestID, typConnection, "M100", e_ManifestJobType.Line_Haul), iPreviews))
+
+            Assert.Equal(1, iPreviews)
+            Assert.Contains(">Load plan M100 Sydney Melbourne<", sPage)
+            Assert.Contains(">CN100 Cartons 3<", sPage)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Print_Preview.PrintPreview.SuppressErrors = False
+            ForgetManifestDefaults(typConnection)
+        End Try
+    End Sub
+
+End Class
