@@ -82,4 +82,40 @@ Public Class TransportRoundSevenTests
         End Try
     End Sub
 
+    ''' <summary>A manifest template's delivery run is saved and moved to another run (clsTMS_ManifestDeliveryRunTemplate Insert/Update; the template screen calls them).</summary>
+    <Fact>
+    Public Sub TemplatesDeliveryRunIsSavedAndMovedToAnotherRun()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTMS_ManifestDeliveryRunTemplate.InsertTMS_ManifestDeliveryRunTemplate(New cls_TMS_ManifestDeliveryRun With {.ManifestID = 4, .DeliveryRunID = 7}, typConnection))
+        Dim typRun As cls_TMS_ManifestDeliveryRun = Assert.Single(clsTMS_ManifestDeliveryRunTemplate.GetDeliveryRuns(4, typConnection))
+        Assert.Equal(7L, typRun.DeliveryRunID)
+        typRun.DeliveryRunID = 9
+        Assert.True(clsTMS_ManifestDeliveryRunTemplate.UpdateTMS_ManifestDeliveryRunTemplate(typRun, typConnection))
+        Assert.Equal("4|9", TransportLastJobsTests.Rows(typConnection, "SELECT [ManifestID], [DeliveryRunID] FROM [TMS_ManifestDeliveryRunTemplate]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A time zone's daylight-saving period is saved and its end moved (clsTimeZoneDSTDate Insert/Update; the time zone screen calls them).</summary>
+    <Fact>
+    Public Sub TimeZonesDaylightSavingPeriodIsSavedAndItsEndMoved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTimeZoneDSTDate.InsertTimeZoneDSTDate(New cls_TimeZoneDSTDate With {.TimeZoneID = 3, .StartDate = #10/4/2026 2:00:00 AM#, .EndDate = #4/4/2027 3:00:00 AM#}, typConnection))
+        Dim typPeriod As cls_TimeZoneDSTDate = clsTimeZoneDSTDate.GetTimeZoneDSTDate("WHERE [TimeZoneID] = 3", typConnection)
+        Assert.Equal(#10/4/2026 2:00:00 AM#, typPeriod.StartDate)
+        typPeriod.EndDate = #4/5/2027 3:00:00 AM#
+        Assert.True(clsTimeZoneDSTDate.UpdateTimeZoneDSTDate(typPeriod, typConnection))
+        Assert.Equal(#4/5/2027 3:00:00 AM#, clsTimeZoneDSTDate.GetTimeZoneDSTDate(typPeriod.ID, typConnection).EndDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A manifest line is moved to another consignment and position (clsManifestLine.UpdateTMS_ManifestLine; the manifest screens call it).</summary>
+    <Fact>
+    Public Sub ManifestLineIsMovedToAnotherConsignmentAndPosition()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [OrderPosition]) VALUES (4, 11, 1)")
+        Assert.True(clsManifestLine.UpdateTMS_ManifestLine(New cls_TMS_ManifestLine With {.ID = lLineID, .ManifestID = 4, .ConsignmentID = 12, .OrderPosition = 3}, typConnection))
+        Assert.Equal("4|12|3", TransportLastJobsTests.Rows(typConnection, "SELECT [ManifestID], [ConsignmentID], [OrderPosition] FROM [TMS_ManifestLine]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
