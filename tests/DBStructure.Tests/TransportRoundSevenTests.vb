@@ -118,4 +118,26 @@ Public Class TransportRoundSevenTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A consignment printed to a PDF file (clsConsignmentPrint.PrintConsignmentToPdf, the file branch of PrintConsign) in its tms_consignment format, and marked printed.</summary>
+    <Fact>
+    Public Sub ConsignmentPrintsToAPdfFileAndIsMarkedPrinted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' A signed-in clerk (not a super user, so no page markup is offered first).
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('BEN', 'Ben Ho', 0)"))
+        Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN0001', 'PO77', '', '', '', '')")
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "tms_consignment", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">%Consignment_Number% %Consignment_Reference%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%<|END|>"}, typConnection))
+        Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "TransportRoundSeven-" & Guid.NewGuid().ToString("N") & ".pdf")
+        Try
+            Assert.True(clsConsignmentPrint.PrintConsignmentToPdf(lConsignmentID, sFile, typConnection))
+
+            Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFile), 0, 4))
+            Assert.Equal("1|1", TransportLastJobsTests.Rows(typConnection, "SELECT [PrintedFlag], [PrintCount] FROM [TMS_Consignment]"))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            IO.File.Delete(sFile)
+        End Try
+    End Sub
+
 End Class
