@@ -558,10 +558,7 @@ Public Class clsCreditorPayment_Bulk
 
 
 			strSQL = " DECLARE " & strVar & " AS BIGINT " & vbNewLine & vbNewLine
-			' bIsCommit goes through unchanged as the draft flag. True here produces the draft
-			' form of the row: FolioNo numbered, PaymentNo empty, ApprovedBy 0 and ApprovedDate
-			' NULL.
-			strSQL = strSQL & GetSQL_Insert_FMS_CreditorPayment_Bulk(typCreditorPayment_Bulk, bIsCommit, typConnection) & vbNewLine & vbNewLine
+			strSQL = strSQL & GetSQL_Insert_FMS_CreditorPayment_Bulk(typCreditorPayment_Bulk, Not bIsCommit, typConnection) & vbNewLine & vbNewLine
 			' @@IDENTITY holds the last identity value created in the session, so this SET must
 			' follow the INSERT directly. Any insert placed between them would change the value
 			' stored in @CreditorPaymentBulkID. Statements appended later to the same batch can

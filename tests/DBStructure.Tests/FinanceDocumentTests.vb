@@ -37,7 +37,7 @@ Public Class FinanceDocumentTests
         AddAutoNumber(typConnection, "CREDITOR_PAYMENT_BULK", "FMS_CreditorPayment_Bulk", "PaymentNo", "BP")
         Dim typBulk As New cls_FMS_CreditorPayment_Bulk With {.PaymentDate = #3/25/2026#, .PaymentsDueUptoDate = #3/31/2026#, .PaymentReference = "March run", .TotalAmount = 350, .Cheque_Auto_AccountID = 5, .CreatedBy = 3}
 
-        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPayment_Bulk.GetSQL_InsertCreditorPayment_Bulk(typBulk, True, typConnection)))
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPayment_Bulk.GetSQL_InsertCreditorPayment_Bulk(typBulk, False, typConnection)))
 
         Dim typRead As cls_FMS_CreditorPayment_Bulk = clsCreditorPayment_Bulk.GetFMS_CreditorPayment_Bulk(" WHERE [PaymentReference] = 'March run'", typConnection)
         Assert.Equal("BF0001", typRead.FolioNo)
