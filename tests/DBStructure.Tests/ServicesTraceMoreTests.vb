@@ -1,0 +1,119 @@
+''' <summary>
+''' The services' jobs (second half of the todo list) that the round 7b trace showed no earlier test running: support task
+''' edits and reminders, and debtor document mail options from their templates.
+''' </summary>
+Public Class ServicesTraceMoreTests
+
+    ''' <summary>The template folder, the Invoice mailing type every debtor template lookup checks, and one active template of a type; returns the folder.</summary>
+    Private Shared Function AddDebtorTemplate(typConnection As clsConnectionVars, eType As EnumEmailAndExportType, sStatementName As String, sSubject As String, sFilename As String, Optional sFolder As String = "") As String
+        Dim db = typConnection.dbcConnector
+        If sFolder = "" Then
+            sFolder = Path.Combine(Path.GetTempPath(), "ServicesTraceMoreTests-" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(sFolder)
+            Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
+            Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = sFolder}, typConnection))
+            Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [TextField1], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', 'MAILMERGE_INVOICE', 'MAILMERGE_INVOICE', @Enum)", New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.Invoice)}}))
+        End If
+        Dim lTypeID As Long = If(eType = EnumEmailAndExportType.Invoice, db.Identity, EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType, sStatementName))
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = sSubject, .Sender = "accounts@example.test", .Subject = sSubject, .Active = 1, .Filename = sFilename, .DefaultPath = "", .TemplateForID = lTypeID}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".rtf"), "{\rtf1\ansi Please find the document attached.}")
+        Return sFolder
+    End Function
+
+    ''' <summary>
+    ''' A debtor's invoice and service invoice each offer their mail from their own template: the subject and file name
+    ''' carry the invoice and customer numbers, and the debtor's default address receives it.
+    ''' </summary>
+    <Fact>
+    Public Sub ADebtorsInvoiceAndServiceInvoiceOfferTheirMailFromTheirOwnTemplates()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = AddDebtorTemplate(typConnection, EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE", "Invoice <<INVOICENO>> for <<CUSTOMERNO>>", "INV_<<INVOICENO>>")
+        AddDebtorTemplate(typConnection, EnumEmailAndExportType.ServiceInvoice, "MAILMERGE_INVOICE", "Service invoice <<INVOICENO>>", "SRV_<<INVOICENO>>", sFolder)
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [CustCode]) VALUES ('INV-7', @Debtor, 'ACME')", New Hashtable From {{"@Debtor", lDebtorID}}))
+        Dim lInvoiceID As Long = db.Identity
+
+        Dim typInvoice As Print_Preview.PrintingOptions = clsPrintingOption.GetDebtorInvoicePrintingOption(lInvoiceID, typConnection)
+        Dim typService As Print_Preview.PrintingOptions = clsPrintingOption.GetDebtorServiceInvoicePrintingOption(lInvoiceID, typConnection)
+
+        Assert.Equal({"Invoice INV-7 for ACME", "accounts@acme.test", "INV_INV-7"}, {typInvoice.Email.Subject, typInvoice.Email.Receiver, typInvoice.ExportOptions.Filename})
+        Assert.Equal({"Service invoice INV-7", "accounts@acme.test", "SRV_INV-7"}, {typService.Email.Subject, typService.Email.Receiver, typService.ExportOptions.Filename})
+        Assert.Contains("Please find the document attached.", typInvoice.Email.Body)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    ''' <summary>A sales order's pro forma invoice offers its mail from its template, named by the order and back-order numbers, to the order's customer.</summary>
+    <Fact>
+    Public Sub ASalesOrdersProFormaInvoiceOffersItsMailToTheOrdersCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = AddDebtorTemplate(typConnection, EnumEmailAndExportType.ProFormaInvoice_SalesOrder, "MAILMERGE_SALES_ORDER", "Pro forma <<DOCUMENTNO>>", "PF_<<DOCUMENTNO>>")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "buyer@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO100', '2', @Debtor)", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Dim typOptions As Print_Preview.PrintingOptions = clsPrintingOption.GetProFormaInvoicePrintingOption(db.Identity, False, typConnection)
+
+        Assert.Equal({"Pro forma SO100-2", "buyer@acme.test", "PF_SO100-2"}, {typOptions.Email.Subject, typOptions.Email.Receiver, typOptions.ExportOptions.Filename})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    ''' <summary>
+    ''' A support task loaded on its own, given a new follow-up date and saved with its note (the task named in the update list),
+    ''' is updated in place and its reminders start again.
+    ''' </summary>
+    <Fact>
+    Public Sub ASupportTaskGivenANewFollowUpDateIsSavedWithItsNoteAndItsRemindersRestart()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today, .TxnTime = Today, .SupportLines = {}}
+        typNote.SupportTasks.Add(0, New cls_SupportTask With {.Detail = "Replace the cable", .FollowUpDate = Today.AddDays(-1)})
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Assert.True(db.ExecSQL("UPDATE [SupportTask] SET [NumRemindersSent] = 2, [LastReminderSent] = GETDATE()"))
+        Dim lTaskID As Long = CLng(db.GetDataTable("SELECT [ID] FROM [SupportTask]").Rows(0)(0))
+        Dim typTask As cls_SupportTask = clsSupportTask.GetSupportTask(lTaskID, typConnection)
+        typTask.FollowUpDate = Today.AddDays(7)
+        typNote.SupportTasks = New Dictionary(Of Long, cls_SupportTask) From {{lTaskID, typTask}}
+
+        Assert.True(clsSupport_Notes.UpdateSupport_Notes(typNote, False, False, New List(Of KeyValuePair(Of String, String)), typConnection, New List(Of Long) From {lTaskID}))
+
+        Dim rowTask As DataRow = db.GetDataTable("SELECT [Detail], [FollowUpDate], [NumRemindersSent], [LastReminderSent] FROM [SupportTask]").Rows.Cast(Of DataRow).Single
+        Assert.Equal({"Replace the cable", "0"}, {rowTask("Detail").ToString, rowTask("NumRemindersSent").ToString})
+        Assert.Equal(Today.AddDays(7), CDate(rowTask("FollowUpDate")).Date)
+        Assert.True(IsDBNull(rowTask("LastReminderSent")) OrElse CDate(rowTask("LastReminderSent")) = Date.MinValue)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>An open note's overdue task is reminded once through the support reminders, and marked reminded.</summary>
+    <Fact>
+    Public Sub AnOpenNotesOverdueTaskIsRemindedOnceAndMarkedReminded()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
+        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
+        EmailJobsTests.AddEnumParam(typConnection, "SUPPORT_STATUS", "OPEN", 0)
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open}
+        typNote.SupportTasks.Add(0, New cls_SupportTask With {.Detail = "Replace the cable", .FollowUpDate = Today.AddDays(-1)})
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Dim sIssues As String = ""
+
+        Assert.True(clsSupportEmail.FindSupportIssuesThatNeedReminders(sIssues, typConnection))
+        Dim sSecond As String = ""
+        Assert.True(clsSupportEmail.FindSupportIssuesThatNeedReminders(sSecond, typConnection))
+
+        Assert.Equal("Support Note: " & typNote.TxnNo & " Task detail: Replace the cable", sIssues)
+        Assert.Equal("", sSecond)
+        Assert.Equal(1, CInt(db.GetDataTable("SELECT [NumRemindersSent] FROM [SupportTask]").Rows(0)(0)))
+        Assert.Equal(1, db.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+End Class
