@@ -116,4 +116,28 @@ Public Class ServicesTraceMoreTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    ''' <summary>Orders read by a map's SQL source and written out as EDIFACT messages are marked exported by the map's update statement; other orders are not.</summary>
+    <Fact>
+    Public Sub OrdersReadByAnSqlSourceAndWrittenAsEdifactAreMarkedExported()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [NumField1]) VALUES ('SYSTEM_COUNTERS', 'EDI_MESSAGE_NUMBER', 41)"))
+        Assert.True(db.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo]) VALUES ('PO7'), ('PO8'), ('PO9')"))
+        Dim dsSource As DataSet = db.GetDataSet("SELECT [OrderNo] AS [PONumber] FROM [PurchaseOrder] WHERE [OrderNo] IN ('PO7', 'PO8')")
+        Dim dsOrders As New DataSet("DestinationDataSet")
+        Dim tblMsg = dsOrders.Tables.Add("Msg")
+        tblMsg.Columns.Add("Ref")
+        tblMsg.Rows.Add("PO7")
+        tblMsg.Rows.Add("PO8")
+        Dim typDefinition As New clsDataMapDefinition With {.DestFileType = "EDIFACT", .DataMapInstructionText = "", .SourceFileType = "SQL",
+            .SourceFileSQLUpdate = "UPDATE [PurchaseOrder] SET [ExportedDate] = GETDATE() WHERE [OrderNo] = [PONumber]",
+            .DestFileSchema = String.Join(vbCrLf, {"-#Msg", "UNH+[@MessageNumber]+[Msg.Ref]'", "-#Msg.Summary", "UNT+[Msg.Ref]'"})}
+
+        Dim dsText As DataSet = New cls_DataMap().GetEDIFactDataset(typConnection, typDefinition, dsOrders, dsSource)
+
+        Assert.NotNull(dsText)
+        Assert.Equal({"PO7", "PO8"}, db.GetDataTable("SELECT [OrderNo] FROM [PurchaseOrder] WHERE [ExportedDate] IS NOT NULL ORDER BY [OrderNo]").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
