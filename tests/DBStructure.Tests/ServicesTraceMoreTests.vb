@@ -140,4 +140,24 @@ Public Class ServicesTraceMoreTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A mapped dataset saved in the XSD format writes its schema beside the name given (a path as the product's folder settings join it, with "\").</summary>
+    <Fact>
+    Public Sub AMappedDatasetSavedAsXsdWritesItsSchemaBesideTheNameGiven()
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "ServicesTraceMoreTests-" & Guid.NewGuid().ToString("N"))
+        Dim dsOrders As New DataSet("DestinationDataSet")
+        Dim tblOrder = dsOrders.Tables.Add("Order")
+        tblOrder.Columns.Add("OrderNo")
+        tblOrder.Columns.Add("Qty", GetType(Decimal))
+        Dim sOut As String = sFolder & "\orders.xml"
+
+        Assert.True(New cls_DataMap().SaveDatasetAsFile(dsOrders, sOut, "XSD"))
+
+        Dim dsRead As New DataSet
+        dsRead.ReadXmlSchema(sFolder & "\orders.XSD")
+        File.Delete(sFolder & "\orders.XSD")
+        Directory.Delete(sFolder, True)
+        Assert.Equal({"OrderNo", "Qty"}, dsRead.Tables("Order").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray)
+        Assert.Equal(GetType(Decimal), dsRead.Tables("Order").Columns("Qty").DataType)
+    End Sub
+
 End Class
