@@ -160,4 +160,27 @@ Public Class ServicesTraceMoreTests
         Assert.Equal(GetType(Decimal), dsRead.Tables("Order").Columns("Qty").DataType)
     End Sub
 
+    ''' <summary>A debtor's service credit note offers its mail from the credit notes' template, kept on the application server: numbers in the subject and file name, the debtor's default address.</summary>
+    <Fact>
+    Public Sub ADebtorsServiceCreditNoteOffersItsMailFromTheCreditNotesTemplate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
+        Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = "/srv/templates"}, typConnection))
+        typConnection.chlHandler.ServerInterface = New FileServerStandIn
+        Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('EMAIL_CREDIT_NOTE', 'SELECT [fms_invoiceheader].[InvoiceNo] FROM [FMS_InvoiceHeader]', 'Credit note')"))
+        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'CREDITNOTES', 'Credit notes', 'EMAIL_CREDIT_NOTE', @Enum)", New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CreditNotes)}}))
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Credit", .TemplateForID = db.Identity, .Sender = "accounts@example.test", .Subject = "Credit note <<CREDITNOTENO>> for <<CUSTOMERNO>>", .Active = 1, .Filename = "CN_<<CREDITNOTENO>>", .DefaultPath = ""}
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
+        typConnection.chlHandler.ServerInterface.SaveFile(New SystemPublicInterface.cls_FileStructure With {.Filename = "/srv/templates\" & typTemplate.ID & ".rtf", .FileContent = System.Text.Encoding.ASCII.GetBytes("{\rtf1\ansi Your credit note is attached.}")})
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [CustCode], [TotalAmount]) VALUES ('SCN-3', @Debtor, 'ACME', -25)", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Dim typOptions As Print_Preview.PrintingOptions = clsPrintingOption.GetDebtorServiceCreditNotesPrintingOption(db.Identity, typConnection)
+
+        Assert.Equal({"Credit note SCN-3 for ACME", "accounts@acme.test", "CN_SCN-3"}, {typOptions.Email.Subject, typOptions.Email.Receiver, typOptions.ExportOptions.Filename})
+        Assert.Contains("Your credit note is attached.", typOptions.Email.Body)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
