@@ -183,4 +183,65 @@ Public Class ServicesTraceMoreTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>Of two sync runs logged, the second is read back by its ID with its config and record count.</summary>
+    <Fact>
+    Public Sub ASyncRunsLogEntryIsReadBackByItsID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsSyncLog.InsertSyncLog(typConnection, New cls_SyncConfig With {.ID = 6, .SyncStatus = SyncStatus.Completed, .RecordsUpdated = 14}, "Debtors synced"))
+        Assert.True(clsSyncLog.InsertSyncLog(typConnection, New cls_SyncConfig With {.ID = 7, .SyncStatus = SyncStatus.Completed, .RecordsUpdated = 3}, "Products synced"))
+
+        Dim typLog As cls_SyncLog = clsSyncLog.GetSyncLog(typConnection.dbcConnector.Identity, typConnection)
+
+        Assert.Equal({7L, 3L}, {typLog.SyncConfigID, typLog.RecordsUpdated})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Records added alone and then edited in place through their own Insert/Get/Update calls (their parents' saves replace them instead).</summary>
+    <Fact>
+    Public Sub AThirdPartyDocumentLineAddedAloneIsEditedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsThirdPartyDocumentLine.InsertThirdPartyDocumentLine(New cls_ThirdPartyDocumentLine With {.ThirdPartyDocumentID = 4, .ProductNumber = "ABC", .Quantity = 2, .UnitPrice = 5, .SubTotal = 10, .TotalAmount = 11}, typConnection))
+        Dim typLine As cls_ThirdPartyDocumentLine = clsThirdPartyDocumentLine.GetThirdPartyDocumentLine(" WHERE [ThirdPartyDocumentID] = 4", typConnection)
+        typLine.Quantity = 3
+        typLine.SubTotal = 15
+
+        Assert.True(clsThirdPartyDocumentLine.UpdateThirdPartyDocumentLine(typLine, typConnection))
+
+        Dim typRead As cls_ThirdPartyDocumentLine = clsThirdPartyDocumentLine.GetThirdPartyDocumentLine(typLine.ID, typConnection)
+        Assert.Equal({"ABC", "3", "15", "11"}, {typRead.ProductNumber, CStr(typRead.Quantity), CStr(typRead.SubTotal), CStr(typRead.TotalAmount)})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AScheduleGroupLinkAddedAloneIsMovedToAnotherGroup()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTaskScheduleGroups.InsertTaskScheduleGroups(New cls_TaskScheduleGroups With {.TaskScheduleID = 8, .ScheduledTaskGroupID = 2}, typConnection))
+        Dim typLink As cls_TaskScheduleGroups = clsTaskScheduleGroups.GetTaskScheduleGroups(" WHERE [TaskScheduleID] = 8", typConnection)
+        typLink.ScheduledTaskGroupID = 5
+
+        Assert.True(clsTaskScheduleGroups.UpdateTaskScheduleGroups(typLink, typConnection))
+
+        Assert.Equal(5L, clsTaskScheduleGroups.GetTaskScheduleGroups(typLink.ID, typConnection).ScheduledTaskGroupID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ATaskColumnMappingAddedAloneIsEditedAndListedUnderItsHeader()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lColumnID As Long = TestDatabase.AddParam(typConnection, "IMPORT_COLUMNS", "ORDER", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [TextField1] = 'Order No' WHERE [ID] = " & lColumnID))
+        Dim typHeader As New cls_TaskColumnMappingHeader With {.ScheduledTaskID = 9, .PrincipalID = 3, .FileFormat = "CSV"}
+        Assert.True(clsTaskColumnMappingHeader.InsertTaskColumnMappingHeader(typHeader, typConnection))
+        Assert.True(clsTaskColumnMapping.InsertTaskColumnMapping(New cls_TaskColumnMapping With {.HeaderID = typHeader.ID, .ColumnID = lColumnID, .ColumnIn = "PO"}, typConnection))
+        Dim typMapping As cls_TaskColumnMapping = clsTaskColumnMapping.GetTaskColumnMapping(" WHERE [HeaderID] = " & typHeader.ID, typConnection)
+        typMapping.ColumnIn = "PO Number"
+
+        Assert.True(clsTaskColumnMapping.UpdateTaskColumnMapping(typMapping, typConnection))
+
+        Assert.Equal("PO Number", clsTaskColumnMapping.GetTaskColumnMapping(typMapping.ID, typConnection).ColumnIn)
+        Dim dvwMappings As DataView = clsTaskColumnMapping.GetMappingColumnsDataView(9, 3, "CSV", typConnection)
+        Assert.Equal({"Order No=PO Number"}, dvwMappings.Cast(Of DataRowView).Select(Function(r) r("ColumnOut").ToString & "=" & r("ColumnIn").ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
