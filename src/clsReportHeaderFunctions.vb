@@ -48,7 +48,7 @@ Public Class clsReportHeaderFunctions
                     sString &= " " & sFromWord & " " & String.Format(dtpDateFrom.Value.Date, dtpDateFrom.Tag)
                 End If
                 If dtpDateTo.Checked Then
-                    sString &= " " & sToWord & " " & String.Format(dtpDateTo.Value.Date, dtpDateFrom.Tag.ToString)
+                    sString &= " " & sToWord & " " & String.Format(dtpDateTo.Value.Date, dtpDateTo.Tag)
                 End If
                 sString = sString.Trim
             End If

@@ -244,4 +244,17 @@ Public Class ServicesTraceMoreTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A report header's date range is written from the checked from and to pickers of its screen.</summary>
+    <Fact>
+    Public Sub AReportHeadersDateRangeIsWrittenFromItsCheckedPickers()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dtpFrom As New AdvancedTextBox.StdDatePicker With {.ShowCheckBox = True, .Value = #2026-03-01#, .Checked = True}
+        Dim dtpTo As New AdvancedTextBox.StdDatePicker With {.ShowCheckBox = True, .Value = #2026-03-31#, .Checked = True}
+
+        Dim sRange As String = clsReportHeaderFunctions.GenerateDateStringFromTo(dtpFrom, dtpTo, "From", "To", typConnection)
+
+        Assert.Equal("From " & CStr(#2026-03-01#) & " To " & CStr(#2026-03-31#), sRange)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
