@@ -1,0 +1,98 @@
+''' <summary>
+''' Round 7b of the services (issue #18): the todo calls that a trace of the area's tests showed were not run by the
+''' parents earlier rounds named, run from their public calls on the stand-in database.
+''' </summary>
+Public Class ServicesTraceTests
+
+    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
+        Dim colParameters As New Hashtable
+        For i As Integer = 0 To oValues.Length - 1
+            colParameters.Add("@p" & i, oValues(i))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
+        Return typConnection.dbcConnector.Identity()
+    End Function
+
+    ''' <summary>Signs in under the company whose details head the printouts, runs the queue, then builds the attachments of its one line as the sender does; returns each attachment's name and its first characters.</summary>
+    Private Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
+        typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        Dim objLog As New clsEmailLog(typConnection)
+        Assert.True(objLog.CreateOutstandingEmail())
+        Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)
+        Dim sOutput As String = Path.Combine(sFolder, "out") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sOutput)
+        Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
+        Dim sAttached() As String = lstAttachments.Select(Function(a) a.Name & " " & New StreamReader(a.ContentStream).ReadToEnd().Substring(0, 4)).ToArray
+        lstAttachments.ForEach(Sub(a) a.Dispose())
+        Return sAttached
+    End Function
+
+    <Fact>
+    Public Sub ACreditorInvoicesMailIsSentWithItsRecipientCreatedInvoicePrintedToPdf()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.CreditorInvoice, EnumEmailLogDetailRunType.CreditorInvoice)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.CreditorInvoice, "MAILMERGE_CREDITOR_INVOICE", "Invoice <<INVOICENO>>", "<<CREDITORCODE>>_<<INVOICENO>>")
+        Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
+        Dim lInvoiceID As Long = Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [CreditorID], [PurchaseOrderNo_FreeText]) VALUES ('CI-3', @p0, '')", lCreditorID)
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "FMS_RecipientCreatedInvoice", .LastUpdated = Now,
+            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">InvoiceNo</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
+            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_CreditorInvoice] WHERE [ID] = %InvoiceID%<|END|>"}, typConnection))
+        Assert.True(New clsEmailLog.CreditorInvoices(typConnection).EmailCreditorInvoice(lInvoiceID, "CI-3"))
+
+        Assert.Equal({"SUPP_CI-3.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ASalesOrdersProFormaInvoiceMailIsSentWithTheProFormaPrintedToPdf()
+        Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesOrder, EnumEmailLogDetailRunType.ProFormaInvoice_SalesOrder)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesOrder, "MAILMERGE_SALES_ORDER", "Pro forma invoice <<ORDERNO>>", "PF_<<ORDERNO>>")
+        Dim lOrderID As Long = Add(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO-5', '1', @p0)", EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test"))
+        Dim sInsertSection As String = "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', @p0, @p0, @p1, 20, 100, GETDATE())"
+        Add(typConnection, sInsertSection, "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL>")
+        Add(typConnection, sInsertSection, "DocumentFooter", "</REPORT>")
+        Assert.True(New clsEmailLog.ProFormaInvoice_SalesOrder(typConnection).EmailProFormaInvoice_SalesOrder(lOrderID, "SO-5"))
+
+        Assert.Equal({"PF_SO-5-1.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AUsersPrinterForAReportIsChangedInPlace()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The database's version, as the program reads it at start: preferences are kept from 1.65 on.
+        sysInfo.SystemCurrentVersion = "1.65"
+        Assert.True(clsUserPreferences.InsertUserPreferences(New cls_UserPreferences With {.UserID = 5, .ColourString = "255,0,0",
+            .UserPrinterPreferences = New List(Of cls_UserPrinterPreferences) From {New cls_UserPrinterPreferences With {.UserID = 5, .ReportItemID = 12, .Destination = enumICSFormsOutputDestination.DirectToPrinter, .PrinterName = "Dock printer"}}}, typConnection))
+        Dim typPrinter As cls_UserPrinterPreferences = clsUserPrinterPreferences.GetUserPrinterPreferences(" WHERE [ReportItemID] = 12 AND [UserID] = 5", typConnection)
+        typPrinter.PrinterName = "Office printer"
+        typPrinter.Destination = enumICSFormsOutputDestination.SaveToPDF
+
+        Assert.True(clsUserPrinterPreferences.UpdateUserPrinterPreferences(typPrinter, False, typConnection))
+        Dim typRead As cls_UserPrinterPreferences = clsUserPrinterPreferences.GetUserPrinterPreferences(typPrinter.ID, typConnection)
+        Assert.Equal("Office printer", typRead.PrinterName)
+        Assert.Equal(enumICSFormsOutputDestination.SaveToPDF, typRead.Destination)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [UserPrinterPreferences]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADataMapsSavedDesignLayoutIsEditedAndReadBackByItsID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        clsDataMapDesignLayout.SaveDataMapDesignLayout(New List(Of cls_DataMapDesignLayout) From {New cls_DataMapDesignLayout With {.DataMapSelectID = 9, .TableTypeEnum = 1, .TableName = "Debtor", .Attribute = "Left", .Value = "120"}}, typConnection)
+        Dim typLayout As cls_DataMapDesignLayout = clsDataMapDesignLayout.GetDataMapDesignLayout(" WHERE [DataMapSelectID] = 9", typConnection)
+        typLayout.Value = "240"
+
+        clsDataMapDesignLayout.SaveDataMapDesignLayout(New List(Of cls_DataMapDesignLayout) From {typLayout}, typConnection)
+        Dim typRead As cls_DataMapDesignLayout = clsDataMapDesignLayout.GetDataMapDesignLayout(typLayout.ID, typConnection)
+        Assert.Equal("Left=240", typRead.Attribute & "=" & typRead.Value)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [DataMapDesignLayout]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
