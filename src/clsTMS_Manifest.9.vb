@@ -69,6 +69,7 @@ Partial Public Class clsTMS_Manifest
                             Else
                                 ' if the consignment date is not in this range, set it to the manifest start date
                                 dicConsignmentIDs.Add(CLng(row.Item("ConsignmentID")), typManifest.EstStartDateTime.Date)
+                                row.Item("ConsignmentDeliveryDate") = typManifest.EstStartDateTime.Date
                             End If
                         Else
                             ' The order check further down this same row reads
