@@ -19,6 +19,9 @@ Public Class clsSpaceTek
     ''' <summary>Where the stand-in's link points (address:port or serial port); empty when not connected.</summary>
     Public Shared Property ConnectedTo As String = ""
 
+    ''' <summary>Each command sent over a link, in order.</summary>
+    Public Shared ReadOnly Property SentCommands As New List(Of String)
+
     ''' <summary>Network link: the address is the SpaceTekAddress setting, the port the caller's.</summary>
     Public Shared Function Connect(ByVal sIPAddress As String, ByVal iPort As Integer, ByVal typConnection As Object, ByVal bShowMessage As Boolean) As Boolean
         Dim sAddress As String = ConfigurationManager.AppSettings("SpaceTekAddress")
@@ -53,6 +56,7 @@ Public Class clsSpaceTek
 
     Public Shared Sub SendRemote(ByVal sCommand As String, ByVal typConnection As Object)
         If ConnectedTo = "" Then Return
+        SentCommands.Add(sCommand)
     End Sub
 
     Public Shared Sub Disconnect(ByVal typConnection As Object)

@@ -74,4 +74,26 @@ Public Class WarehouseTraceTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>
+    ''' A storage unit's carriage is moved through its controller (the SpaceTek stand-in): the command goes out with the
+    ''' carriage's address as two hex digits, and a carriage past the controller's count is refused with nothing sent.
+    ''' </summary>
+    <Fact>
+    Public Sub AStorageUnitsCarriageCommandIsSentWithItsAddressAndACarriageOutOfRangeIsRefused()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lUnitID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [RMS_StorageUnit] ([Code], [Description], [LocalPort], [RemoteIPAddress], [RemotePort], [ConnectionMessage]) VALUES ('SU1', 'Archive shelving', '', '10.0.0.9', 4001, 0)")
+        clsSpaceTek.SentCommands.Clear()
+
+        clsRMS_StorageUnitLines.ProcessCommand(lUnitID, 10, "O", typConnection)
+
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal({"O0A"}, clsSpaceTek.SentCommands.ToArray())
+        Assert.Equal("", clsSpaceTek.ConnectedTo)
+
+        clsRMS_StorageUnitLines.ProcessCommand(lUnitID, 11, "O", typConnection)
+
+        Assert.Matches("clsRMS_StorageUnitLines_3: 11, 10\s*$", typConnection.chlHandler.GetMessageHistory())
+        Assert.Equal(1, clsSpaceTek.SentCommands.Count)
+    End Sub
+
 End Class
