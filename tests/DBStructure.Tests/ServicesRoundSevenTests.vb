@@ -4,15 +4,6 @@
 ''' </summary>
 Public Class ServicesRoundSevenTests
 
-    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
-        Dim colParameters As New Hashtable
-        For i As Integer = 0 To oValues.Length - 1
-            colParameters.Add("@p" & i, oValues(i))
-        Next
-        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
-        Return typConnection.dbcConnector.Identity()
-    End Function
-
     <Fact>
     Public Sub APickupInTransitAlertIsSentWithTheConsignmentPrintedIntoItsAttachment()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()

@@ -4,20 +4,11 @@
 ''' </summary>
 Public Class ServicesTraceTests
 
-    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
-        Dim colParameters As New Hashtable
-        For i As Integer = 0 To oValues.Length - 1
-            colParameters.Add("@p" & i, oValues(i))
-        Next
-        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
-        Return typConnection.dbcConnector.Identity()
-    End Function
-
     ''' <summary>Signs in under the company whose details head the printouts, runs the queue, then builds the attachments of its one line as the sender does; returns each attachment's name and its first characters.</summary>
     Private Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
-        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
         Dim objLog As New clsEmailLog(typConnection)
         Assert.True(objLog.CreateOutstandingEmail())
         Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)
@@ -35,7 +26,7 @@ Public Class ServicesTraceTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.CreditorInvoice, EnumEmailLogDetailRunType.CreditorInvoice)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.CreditorInvoice, "MAILMERGE_CREDITOR_INVOICE", "Invoice <<INVOICENO>>", "<<CREDITORCODE>>_<<INVOICENO>>")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
-        Dim lInvoiceID As Long = Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [CreditorID], [PurchaseOrderNo_FreeText]) VALUES ('CI-3', @p0, '')", lCreditorID)
+        Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [CreditorID], [PurchaseOrderNo_FreeText]) VALUES ('CI-3', @p0, '')", lCreditorID)
         Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "FMS_RecipientCreatedInvoice", .LastUpdated = Now,
             .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">InvoiceNo</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
             .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_CreditorInvoice] WHERE [ID] = %InvoiceID%<|END|>"}, typConnection))
@@ -51,10 +42,10 @@ Public Class ServicesTraceTests
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesOrder, EnumEmailLogDetailRunType.ProFormaInvoice_SalesOrder)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesOrder, "MAILMERGE_SALES_ORDER", "Pro forma invoice <<ORDERNO>>", "PF_<<ORDERNO>>")
-        Dim lOrderID As Long = Add(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO-5', '1', @p0)", EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test"))
+        Dim lOrderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO-5', '1', @p0)", EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test"))
         Dim sInsertSection As String = "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', @p0, @p0, @p1, 20, 100, GETDATE())"
-        Add(typConnection, sInsertSection, "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL>")
-        Add(typConnection, sInsertSection, "DocumentFooter", "</REPORT>")
+        TransportLastJobsTests.Add(typConnection, sInsertSection, "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL>")
+        TransportLastJobsTests.Add(typConnection, sInsertSection, "DocumentFooter", "</REPORT>")
         Assert.True(New clsEmailLog.ProFormaInvoice_SalesOrder(typConnection).EmailProFormaInvoice_SalesOrder(lOrderID, "SO-5"))
 
         Assert.Equal({"PF_SO-5-1.pdf %PDF"}, SendAndAttach(typConnection, sFolder))

@@ -4,23 +4,14 @@
 ''' </summary>
 Public Class SharedClassRoundSevenTests
 
-    Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
-        Dim colParameters As New Hashtable
-        For i As Integer = 0 To oValues.Length - 1
-            colParameters.Add("@p" & i, oValues(i))
-        Next
-        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, colParameters), typConnection.dbcConnector.GetErrorException()?.Message)
-        Return typConnection.dbcConnector.Identity()
-    End Function
-
     <Fact>
     Public Sub ASentNextJobSmsMarksItsConsignmentsLineOnTheManifest()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "NEXTJOB", EnumEmailAndExportType.Consignment_NextJob_Alert)
         TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         ' MANIFEST_SMS_STATUS is read by its Value: 2 next job sent, 3 next job failed.
-        Dim lSentID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_SENT', 'Next job sent', '2')")
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_FAILED', 'Next job failed', '3')")
+        Dim lSentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_SENT', 'Next job sent', '2')")
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_FAILED', 'Next job failed', '3')")
         ' Manifest 9 carries consignments 21 and 22; 22 is the next job, whose log CreateNextJobSMSLog writes this way.
         Dim lLineIDs As New List(Of Long)
         For Each lConsignmentID As Long In {21, 22}
