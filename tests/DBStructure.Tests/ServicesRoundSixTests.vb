@@ -14,7 +14,7 @@ Public Class ServicesRoundSixTests
     End Function
 
     ''' <summary>Runs the queue, then builds the attachments of its one line as the sender does; returns each attachment's name and its content's first characters.</summary>
-    Private Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
+    Friend Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
         Dim objLog As New clsEmailLog(typConnection)
         Assert.True(objLog.CreateOutstandingEmail())
         Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)

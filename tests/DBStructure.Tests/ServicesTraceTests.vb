@@ -4,20 +4,12 @@
 ''' </summary>
 Public Class ServicesTraceTests
 
-    ''' <summary>Signs in under the company whose details head the printouts, runs the queue, then builds the attachments of its one line as the sender does; returns each attachment's name and its first characters.</summary>
+    ''' <summary>Signs in under the company whose details head the printouts, then runs the queue and builds the attachments as ServicesRoundSixTests.SendAndAttach does.</summary>
     Private Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
-        Dim objLog As New clsEmailLog(typConnection)
-        Assert.True(objLog.CreateOutstandingEmail())
-        Dim typLine As cls_EmailLogLines = clsEmailLogLines.GetEmailLogLines(CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [EmailLogLines]").Rows(0)(0)), typConnection)
-        Dim sOutput As String = Path.Combine(sFolder, "out") & Path.DirectorySeparatorChar
-        Directory.CreateDirectory(sOutput)
-        Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
-        Dim sAttached() As String = lstAttachments.Select(Function(a) a.Name & " " & New StreamReader(a.ContentStream).ReadToEnd().Substring(0, 4)).ToArray
-        lstAttachments.ForEach(Sub(a) a.Dispose())
-        Return sAttached
+        Return ServicesRoundSixTests.SendAndAttach(typConnection, sFolder)
     End Function
 
     <Fact>
