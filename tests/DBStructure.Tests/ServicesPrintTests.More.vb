@@ -9,22 +9,11 @@ Partial Public Class ServicesPrintTests
     <Fact>
     Public Sub ACashReceiptIsPreviewedWithItsDebtorAndLines()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
-        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        Dim lInvoiceDocTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        Dim lPaymentTypeID As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "EFT", ePaymentType.EFT_Manual)
-        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
-        Dim lDebtorID As Long = dbc.Identity
-        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES ('INV0001', '2026-03-10', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))
-        Dim lInvoiceID As Long = dbc.Identity
-        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [PaymentMethodID], [TotalAmount]) VALUES ('RC0001', '', '', '2026-03-15', @DebtorID, @PaymentTypeID, 1)",
-                                New Hashtable From {{"@DebtorID", lDebtorID}, {"@PaymentTypeID", lPaymentTypeID}}))
-        Dim lReceiptID As Long = dbc.Identity
-        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocTypeID, @InvoiceID, 1)",
-                                New Hashtable From {{"@ReceiptID", lReceiptID}, {"@DocTypeID", lInvoiceDocTypeID}, {"@InvoiceID", lInvoiceID}}))
+        Dim lReceiptID As Long = PrintJobsTests.SeedCashReceipt(typConnection)
         AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% %DebtorName% %PaymentMethod%</LABEL>", 20, 100)
         AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo%</LABEL>", 8)
         AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
+        PrintJobsTests.AddNumberWords(typConnection)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintCashReceipt.PrintCashReceipt(lReceiptID, typConnection), iPreviews)
@@ -39,14 +28,7 @@ Partial Public Class ServicesPrintTests
     <Fact>
     Public Sub APromptPaymentIsPreviewedWithItsInvoiceLines()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
-        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [Amount], [PaymentRef], [PaymentDate], [DateEntered], [Notes], [DDEFT_BankAccountName], [DDEFTBSB], [DDEFTAccountNo], [DDEFTLodgementReference], [TaxID], [CompBranch]) VALUES ('PP0001', 'Quick Plumbing', 1, '000100', '2026-03-12', '2026-03-12', '', '', '', '', '', '', '')"))
-        Dim lPaymentID As Long = dbc.Identity
-        Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPaymentLine] ([PromptPaymentID], [Reference], [Description], [Amount], [GSTAmount], [InvoiceDate]) VALUES (@ID, 'INV 55', 'Washer', 1, 0, '2026-03-10')", New Hashtable From {{"@ID", lPaymentID}}))
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Payment %PromptPaymentNo% %PayeeName%</LABEL>", 20, 100)
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "InvoiceLineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Reference% %Description%</LABEL>", 8)
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
+        Dim lPaymentID As Long = PrintJobsTests.SeedPromptPayment(typConnection)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPromptPayment.PrintPromptPayment(lPaymentID, typConnection), iPreviews)
