@@ -2,7 +2,7 @@
 Public Class FinanceRoundSixTests
 
     ''' <summary>clsBankRecVariables and clsBankReconciliation keep their lookups for the process: forgotten before and after a test whose parameters are added in another order.</summary>
-    Private Shared Sub ForgetBankRecLookups()
+    Friend Shared Sub ForgetBankRecLookups()
         clsBankRecVariables.Initialised = False
         GetType(clsBankReconciliation).GetField("_bInitilised", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
     End Sub
