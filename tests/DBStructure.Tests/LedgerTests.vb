@@ -335,6 +335,32 @@ Public Class LedgerTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>
+    ''' A March sales journal J0042 (debtors 1200 +250, sales 4000 -250 in location HO), the export settings writing
+    ''' GJ_J0042.csv into sFolder, and a mapping of lMappingTypeID's ledger for the accounts in sMappedAccounts; returns the journal's ID.
+    ''' clsJournalExport keeps its settings for the process, so they are read again from this database.
+    ''' </summary>
+    Private Shared Function AddMarchSalesJournal(ByVal typConnection As clsConnectionVars, ByVal sFolder As String, ByVal lMappingTypeID As Long, ByVal ParamArray sMappedAccounts() As String) As Long
+        GetType(clsJournalExport).GetField("_bInitialised", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
+        For Each kvp In New Dictionary(Of String, String) From {{"PREFIX", "GJ_"}, {"SUFFIX", ""}, {"DEFAULT_EXPORT_PATH", sFolder}, {"ICS_SALES", "Sales"}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('JOURNAL_EXPORT', @Code, @Code, @Text)", New Hashtable From {{"@Code", kvp.Key}, {"@Text", kvp.Value}}))
+        Next
+        Dim lLocationID As Long = AddLocation(typConnection, "HO")
+        Dim dicAccounts As New Dictionary(Of String, Long) From {{"4000", AddGLAccount(typConnection, "4000")}, {"1200", AddGLAccount(typConnection, "1200")}}
+        Dim typMapping As New cls_FMS_GLMappingHeader With {.TypeDescription = "Outside ledger", .GLMappingTypeID = lMappingTypeID}
+        For Each sAccount As String In sMappedAccounts
+            typMapping.GLMappingDetail.Add(sAccount, New cls_FMS_GLMappingDetail With {.GL_AccountID = dicAccounts(sAccount), .GL_LocationID = lLocationID, .Extrend_GL_Acct = If(sAccount = "4000", "SALES", "DEBTORS"), .Extrend_GL_Loc = "10-"})
+        Next
+        Assert.True(clsGLMappingHeader.SaveGLMapping(typMapping, 0, ICS_Enums.enumFormOpeningMode.New_Mode, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_JournalHeader] ([JournalNo], [JournalDate], [JournalDescription], [Active]) VALUES ('J0042', '2026-03-31', 'March sales', 1)"))
+        Dim lJournalID As Long = typConnection.dbcConnector.Identity()
+        For Each objLine In {New With {.No = 1, .Account = dicAccounts("1200"), .Amount = 250D}, New With {.No = 2, .Account = dicAccounts("4000"), .Amount = -250D}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_JournalDetail] ([JournalHeaderID], [JournalLineNo], [GL_AccountID], [GL_LocationID], [Description], [Amount]) VALUES (@JournalID, @No, @Account, @LocationID, 'March sales', @Amount)",
+                                                           New Hashtable From {{"@JournalID", lJournalID}, {"@No", objLine.No}, {"@Account", objLine.Account}, {"@LocationID", lLocationID}, {"@Amount", objLine.Amount}}))
+        Next
+        Return lJournalID
+    End Function
+
     <Fact>
     Public Sub JournalIsExportedForTheOutsideLedgerInItsMappedAccounts()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -345,22 +371,7 @@ Public Class LedgerTests
             AddParam(typConnection, "GL_MAPPING_TYPE", "GP", 2)
             Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
             Directory.CreateDirectory(sFolder)
-            For Each kvp In New Dictionary(Of String, String) From {{"PREFIX", "GJ_"}, {"SUFFIX", ""}, {"DEFAULT_EXPORT_PATH", sFolder}, {"ICS_SALES", "Sales"}}
-                Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('JOURNAL_EXPORT', @Code, @Code, @Text)", New Hashtable From {{"@Code", kvp.Key}, {"@Text", kvp.Value}}))
-            Next
-            Dim lLocationID As Long = AddLocation(typConnection, "HO")
-            Dim lSalesID As Long = AddGLAccount(typConnection, "4000")
-            Dim lDebtorsID As Long = AddGLAccount(typConnection, "1200")
-            Dim typMapping As New cls_FMS_GLMappingHeader With {.TypeDescription = "Outside ledger"}
-            typMapping.GLMappingDetail.Add("4000", New cls_FMS_GLMappingDetail With {.GL_AccountID = lSalesID, .GL_LocationID = lLocationID, .Extrend_GL_Acct = "SALES", .Extrend_GL_Loc = "10-"})
-            typMapping.GLMappingDetail.Add("1200", New cls_FMS_GLMappingDetail With {.GL_AccountID = lDebtorsID, .GL_LocationID = lLocationID, .Extrend_GL_Acct = "DEBTORS", .Extrend_GL_Loc = "10-"})
-            Assert.True(clsGLMappingHeader.SaveGLMapping(typMapping, 0, ICS_Enums.enumFormOpeningMode.New_Mode, typConnection))
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_JournalHeader] ([JournalNo], [JournalDate], [JournalDescription], [Active]) VALUES ('J0042', '2026-03-31', 'March sales', 1)"))
-            Dim lJournalID As Long = typConnection.dbcConnector.Identity()
-            For Each objLine In {New With {.No = 1, .Account = lDebtorsID, .Amount = 250D}, New With {.No = 2, .Account = lSalesID, .Amount = -250D}}
-                Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_JournalDetail] ([JournalHeaderID], [JournalLineNo], [GL_AccountID], [GL_LocationID], [Description], [Amount]) VALUES (@JournalID, @No, @Account, @LocationID, 'March sales', @Amount)",
-                                                               New Hashtable From {{"@JournalID", lJournalID}, {"@No", objLine.No}, {"@Account", objLine.Account}, {"@LocationID", lLocationID}, {"@Amount", objLine.Amount}}))
-            Next
+            Dim lJournalID As Long = AddMarchSalesJournal(typConnection, sFolder, 0, "4000", "1200")
 
             Assert.True(clsJournalExport.Export(lJournalID, typConnection))
 
@@ -376,6 +387,36 @@ Public Class LedgerTests
         Finally
             Mod_GlobalVariables.Initialise(Nothing, typConnection)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub JournalIsExportedForTheOtherOutsideLedgerOnlyOnceEveryLineIsMapped()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The client names the GreenTree ledger (GL_MAPPING_TYPE NumField1 1) in its sales journal export preference.
+        Dim lGreenTreeID As Long = AddParam(typConnection, "GL_MAPPING_TYPE", "GT", 1)
+        Dim colParameters As New Hashtable From {{"@GroupID", clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "SALES_JOURNAL_EXPORT").ID}, {"@TypeID", lGreenTreeID}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'EXTERNAL_SYSTEM_TYPE', @TypeID)", colParameters))
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+        Dim lJournalID As Long = AddMarchSalesJournal(typConnection, sFolder, lGreenTreeID, "1200")
+
+        ' The sales account has no GreenTree account: the user is told its location and account, and no file is written.
+        Assert.False(clsJournalExport.Export(lJournalID, typConnection))
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory()
+        Assert.Contains("HO 4000", sHistory)
+        Assert.False(File.Exists(sFolder & "GJ_J0042.csv"))
+
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_MappingLines] ([Extrend_GL_Acct], [Extrend_GL_Loc], [GL_LocationID], [GL_AccountID], [GL_MappingHeaderID]) SELECT 'SALES', '10-', [L].[GL_LocationID], [A].[ID], [L].[GL_MappingHeaderID] FROM [FMS_GL_MappingLines] AS [L], [FMS_GL_Account] AS [A] WHERE [A].[GL_AccountNo] = '4000'"))
+        Assert.True(clsJournalExport.Export(lJournalID, typConnection))
+
+        ' No heading, a line each in its GreenTree account, and the mapping check's columns left out.
+        Dim sLines() As String = File.ReadAllLines(sFolder & "GJ_J0042.csv").Where(Function(l) l <> "").ToArray()
+        Assert.Equal(2, sLines.Length)
+        Assert.StartsWith("10-DEBTORS,J0042,March sales,250", sLines(0))
+        Assert.StartsWith("10-SALES,J0042,March sales,-250", sLines(1))
+        Assert.All(sLines, Sub(sLine) Assert.Equal(4, sLine.Split(","c).Length))
+        Assert.Equal(sHistory, typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
     End Sub
 
 End Class

@@ -270,9 +270,14 @@ Public Class OrderFinancePrintTests
             .SQL_Statement = "<|START|=Table>SELECT [StatementNo], [ClosingBalance] FROM [FMS_BankReconciliation] WHERE [ID] = %BankReconciliationID%<|END|>"}, typConnection))
         Dim lstShown As New List(Of String)
 
-        For Each lRecID As Long In lRecIDs
-            RunPrint(typConnection, Sub() clsBankReconciliation.PrintBankReconciliation(lRecID, typConnection), lstShown)
-        Next
+        ' The print keeps this database's reconciliation lookups for the process; they are dropped after it.
+        Try
+            For Each lRecID As Long In lRecIDs
+                RunPrint(typConnection, Sub() clsBankReconciliation.PrintBankReconciliation(lRecID, typConnection), lstShown)
+            Next
+        Finally
+            FinanceRoundSixTests.ForgetBankRecLookups()
+        End Try
 
         ' The bank's is previewed (the preview has no title); the GL account's asks for its own report, which is not there.
         Assert.Equal({""}, lstShown)
