@@ -124,6 +124,7 @@ Public Class clsUnavailableDates
                 strSQL = "UPDATE MFG_ProductionLineDay SET DefaultDailyQty = 0 FROM MFG_ProductionLineDay "
                 strSQL &= " INNER JOIN MFG_ProductionLineYear ON MFG_ProductionLineYear.ID = MFG_ProductionLineDay.ProductionLineYearID "
                 strSQL &= " AND MFG_ProductionLineDay.Active = 1 AND MFG_ProductionLineYear.Active = 1 AND MFG_ProductionLineDay.DefaultDailyQty > 0 "
+                strSQL &= " AND MFG_ProductionLineDay.DayDate = " & typConnection.dbcConnector.Date2SQL(typ_UnavailableDates.DateDayUnavail)
 
                 ' The result of this statement replaces the insert result. The function returns
                 ' False when this update fails, even though the row was already inserted.
