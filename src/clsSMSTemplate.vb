@@ -505,11 +505,10 @@ Implements iGetDetails
     ''' </summary>
     Public Function GetDetails(ByRef lID As Long, ByRef sCode As String, ByRef sDescription As String, ByVal sSearch1 As String, ByVal sSearch2 As String, ByVal eSearch As eSearchField, ByVal chlHandler As Handler) As Boolean Implements iGetDetails.GetDetails
         Try
-            clsCommonFunctions.GetDetail(lID, sCode, sDescription, eSearch, "SMSTemplate", "TemplateName", "TemplateName", False, "", chlHandler, "")
+            Return clsCommonFunctions.GetDetail(lID, sCode, sDescription, eSearch, "SMSTemplate", "TemplateName", "TemplateName", False, "", chlHandler, "")
         Catch err As Exception
             chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, err, vbCritical)
         End Try
-        ' The result is always False, whether or not the lookup found a row.
         Return False
     End Function
 #End Region

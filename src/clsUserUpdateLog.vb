@@ -65,7 +65,7 @@ Public Class clsUserUpdateLog
 					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.NumField1, eUserUpdateReferenceType.FML_QA_AnswersLine, SearchParam_SortByTypes.ID).ToString)
 					bReloadMostRecent = True
 				Case eUserUpdateReferenceType.FML_QC_IntervalHeader
-					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.NumField1, eUserUpdateReferenceType.FML_QC_IntervalCheckpoint, SearchParam_SortByTypes.ID).ToString)
+					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.NumField1, eUserUpdateReferenceType.FML_QC_IntervalLine, SearchParam_SortByTypes.ID).ToString)
 					bReloadMostRecent = True
 				Case eUserUpdateReferenceType.TMS_QA_AnswersHeader
 					lLineLogRefTypeID = VAL(_typConnection.prmParameters.GetParamID("USER_UPDATE_LOG_REF_TYPE", SearchParam_Types.NumField1, eUserUpdateReferenceType.ADT_QA_AnswersLine, SearchParam_SortByTypes.ID).ToString)
