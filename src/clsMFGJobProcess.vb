@@ -605,7 +605,7 @@ Public Class clsMFGJobProcess
 			Optional ByVal bDoNotUpdateCommitments As Boolean = False) As Boolean
 		Dim bIsOk As Boolean
 		Dim strSQL As String = ""
-		Dim lOnJobStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.On_Job, _
+		Dim lOnJobStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Forecast, _
 															ReturnTypes.NumField1, False)
 		Dim bOnJobStatus As Boolean = False
 		Dim dQty As Decimal = 0
@@ -624,7 +624,8 @@ Public Class clsMFGJobProcess
 			Dim typJob As New cls_MFG_Job
 			typJob = clsMFGJob.GetMFGJob(typConnection, lJobID, False, False)
 			If typJob.ID = 0 Then Return False
-			' An On_Job status moves the forecast columns (Fcst...) instead of the firm MFG
+			' A Forecast job's quantities sit in the forecast columns (Fcst...), where its commit
+			' and rollback in clsMFGJob put them, so they are moved there instead of the firm MFG
 			' columns.
 			If typJob.StatusID = lOnJobStatusID Then
 				bOnJobStatus = True
