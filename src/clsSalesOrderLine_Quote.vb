@@ -839,8 +839,6 @@ Public Class clsSalesOrderLine_Quote
                     sSQL &= " WHERE SalesOrder_Quote.OrderNo = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
                 Case AdvancedTextBox.eSearchField.Description
-
-                Case AdvancedTextBox.eSearchField.Description
                     ' This criterion matches no row on purpose, so that search mode always returns
                     ' False.
                     sSQL &= " WHERE SalesOrderLine_Quote.ID = -1 "
