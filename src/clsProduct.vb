@@ -310,11 +310,11 @@ Public Class clsProduct
                 sSQL = ""
                 clsCommonFunctions.GetDetail(typAltProd.AltProdID, sSQL, "", AdvancedTextBox.eSearchField.ID, "Product", "Code", "LongDescription", False, "", typConnection.chlHandler, "")
                 If sSQL <> "" Then
-                    ' typAltProd comes from typProduct.AlternateProducts, so its AltProdID is
-                    ' overwritten on the IMS product's object as well.
-                    typAltProd.AltProdID = GetProductID(sSQL, typPrincipal.ID, typConnection)
-                    If typAltProd.AltProdID > 0 Then
-                        typarAltProd.Add(typAltProd)
+                    ' A copy for the WMS row, so the IMS product's own alternates stay as they are.
+                    Dim typWMSAltProd As New cls_ProdAltProd With {.ProductID = typWMSProduct.ID, .Rank = typAltProd.Rank, .IsAutoSubstitute = typAltProd.IsAutoSubstitute}
+                    typWMSAltProd.AltProdID = GetProductID(sSQL, typPrincipal.ID, typConnection)
+                    If typWMSAltProd.AltProdID > 0 Then
+                        typarAltProd.Add(typWMSAltProd)
                     End If
                 End If
             Next

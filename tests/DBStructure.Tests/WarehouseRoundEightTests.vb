@@ -1,0 +1,37 @@
+''' <summary>Warehouse slips of round 8 that a comment told of, each seen giving a wrong result before its mend, on the stand-in database.</summary>
+Public Class WarehouseRoundEightTests
+
+    <Fact>
+    Public Sub AnImsProductSavedWithItsWmsLinkGivesTheWmsCopyItsOwnAlternates()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs(4) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('C1', 'Client')"))
+            Dim colIDs As New Hashtable From {{"@CustomerID", .Identity}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([CustomerID], [Active]) VALUES (@CustomerID, 1)", colIDs))
+            colIDs("@PrincipalID") = .Identity
+            ' The spare and the bolt, each in stock and copied under the client's principal; the bolt links to its copy.
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('SPARE', 'Spare')"))
+            lIDs(0) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID]) VALUES ('SPARE', 'Spare', @PrincipalID)", colIDs))
+            lIDs(1) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID]) VALUES ('BOLT', 'Bolt', @PrincipalID)", colIDs))
+            lIDs(2) = .Identity
+            colIDs("@WMSProductID") = lIDs(2)
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [CustomerID], [WMSProductID]) VALUES ('BOLT', 'Bolt', @CustomerID, @WMSProductID)", colIDs))
+            lIDs(3) = .Identity
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltProd] ([ProductID], [AltProdID], [Rank], [IsAutoSubstitute]) VALUES (@ProductID, @AltProdID, '1', 0)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@AltProdID", lIDs(0)}}))
+        End With
+        Dim typProduct As cls_Product = clsProduct.GetProduct(typConnection, lIDs(3))
+        typProduct.AlternateProducts = clsProdAltProd.Populate_ProdAltProd(clsProdAltProd.GetProdAltProd(lIDs(3), typConnection), typConnection, lIDs(3))
+
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection, False, False, True))
+
+        ' The stock bolt keeps its stock spare and the client's copy gets the client's spare.
+        Dim dtRows As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ProductID], [AltProdID] FROM [ProdAltProd] ORDER BY [ProductID]").Tables(0)
+        Assert.Equal({lIDs(2) & ">" & lIDs(1), lIDs(3) & ">" & lIDs(0)}, dtRows.Rows.Cast(Of DataRow)().Select(Function(r) CLng(r(0)) & ">" & CLng(r(1))).ToArray())
+        Assert.Equal(lIDs(0), typProduct.AlternateProducts(0).AltProdID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
