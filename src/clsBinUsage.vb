@@ -164,10 +164,11 @@ Public Class clsBinUsage
                 With typBinUsage.Item(i)
                     ' The row index is appended so that every key is unique, because
                     ' SortedList.Add throws on a duplicate key and the same bin and product can
-                    ' appear on more than one line. Keys are compared as strings. Running totals
-                    ' are flushed only when the BinLocationID changes, so all entries for one bin
-                    ' must come out next to each other in key order.
-                    olstBins.Add(CStr(.BinLocationID) & CStr(.PrincipalID) & CStr(.ProductID) & CStr(i), typBinUsage(i))
+                    ' appear on more than one line. Keys are compared as strings, so the bin is
+                    ' padded to a fixed width: running totals are flushed only when the
+                    ' BinLocationID changes, so all entries for one bin must come out next to
+                    ' each other in key order.
+                    olstBins.Add(.BinLocationID.ToString("D19") & CStr(.PrincipalID) & CStr(.ProductID) & CStr(i), typBinUsage(i))
                 End With
             Next
 

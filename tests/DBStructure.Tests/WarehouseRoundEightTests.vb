@@ -34,4 +34,31 @@ Public Class WarehouseRoundEightTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub LinesForOneBinAreCheckedTogetherEvenWhenAnotherBinsNumberSortsBetweenThem()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEachID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "EA", 0)
+        Dim lstUsage As New List(Of cls_BinUsage)
+        With typConnection.dbcConnector
+            ' Bin 1 is 2 x 1.5 x 1 with 2 of its 3 used and no bin class; bins 2 to 12 have no size.
+            Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Width], [Length], [HeightDim], [VolumeUse]) VALUES (1, 'A-01', 2, 1.5, 1, 2)"))
+            For i As Integer = 2 To 12
+                Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code]) VALUES (1, 'B')"))
+            Next
+            ' One product under principal 1 and one under principal 4, each unit taking 0.75.
+            For Each lPrincipalID As Long In {1L, 4L}
+                Dim colIDs As New Hashtable From {{"@PrincipalID", lPrincipalID}, {"@UOMID", lEachID}}
+                Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [PrincipalID], [SOH_UOMID]) VALUES ('HINGE', @PrincipalID, @UOMID)", colIDs))
+                colIDs("@ProductID") = .Identity
+                Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([PrincipalID], [ProductID], [UOMID], [Volume]) VALUES (@PrincipalID, @ProductID, @UOMID, 0.75)", colIDs))
+                lstUsage.Add(New cls_BinUsage With {.BinLocationID = 1, .PrincipalID = lPrincipalID, .ProductID = CLng(colIDs("@ProductID")), .Quantity = 1})
+                lstUsage.Add(New cls_BinUsage With {.BinLocationID = 12, .PrincipalID = lPrincipalID, .ProductID = CLng(colIDs("@ProductID")), .Quantity = 1})
+            Next
+        End With
+
+        ' Both units in bin 1 take 1.5 more, 3.5 in a bin of 3: without a user the question takes Cancel.
+        Assert.False(clsBinUsage.Check(lstUsage, typConnection))
+        Assert.Matches("^\S+ \S+ clsBinUsage_1: A-01, 3.5, 3, 100$", typConnection.chlHandler.GetMessageHistory().Trim())
+    End Sub
+
 End Class
