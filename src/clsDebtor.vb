@@ -281,7 +281,7 @@ Public Class clsDebtor
                End If
 
                ' The marker was already written into the SQL when the logo changed; binary data
-               ' is supplied only when a logo exists. With no logo the full UPDATE writes NULL
+               ' is supplied only when a logo exists. With no logo both UPDATEs write NULL
                ' instead of the marker.
                If typDebtor._LogoHasChanged Then
                    If typDebtor.Logo Is Nothing Then
@@ -717,7 +717,11 @@ Public Class clsDebtor
                ' The Logo column is written only when _LogoHasChanged; otherwise the stored logo
                ' is kept.
                If ._LogoHasChanged Then
-                   sSQL &= ", [Logo] = " & sImageName
+                   If .Logo Is Nothing Then
+                       sSQL &= ", [Logo] = NULL "
+                   Else
+                       sSQL &= ", [Logo] = " & sImageName
+                   End If
                End If
                sSQL &= ", [UseLogoOnDespatchDoc] = " & .UseLogoOnDespatchDoc
                sSQL &= ", [DespatchCopyNames] = " & typConnection.dbcConnector.Str2SQL(.DespatchCopyNames.Trim(Environment.NewLine))
