@@ -572,10 +572,9 @@ Public Class clsPreInvoiceHeader
             ' Nothing in this class reloads it, so later calls reuse those values even if the
             ' settings change.
             If _typWMSDefaults Is Nothing Then _typWMSDefaults = New clsDefaultValueVar(typConnection, "WMS_GEN_DEFAULTS")
-            ' Tax is recalculated only when this setting, read as a number, equals the numeric
-            ' value of the Yes entry. Val returns 0 for a missing or non-numeric setting, so such
-            ' a setting counts as Yes only if Yes itself maps to 0.
-            If Val(_typWMSDefaults.GetValue("WMS_CALC_TAX_ON_TOTAL", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.NumField1) Then
+            ' Tax is recalculated only when this setting holds the ID of the Yes entry, as the
+            ' other Yes/No preferences do. Val returns 0 for a missing or non-numeric setting.
+            If Val(_typWMSDefaults.GetValue("WMS_CALC_TAX_ON_TOTAL", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
 
                 Dim lTaxID As Long = CLng(Val(_typWMSDefaults.GetValue("WMS_DEFAULT_TAX", clsDefaultValueVar.EnumReturnValue.DefaultValue)))
                 ' A missing, empty or non-numeric WMS_DEFAULT_TAX gives 0 through Val, which falls
