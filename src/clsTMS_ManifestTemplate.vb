@@ -182,13 +182,10 @@ Public Class clsTMS_ManifestTemplate
                     dteTempDateStore = dteManifestDate.AddDays(DateDiff(DateInterval.Day, .DateEntered, .EstStartDateTime))
                     ' New Date keeps only the calendar day of the shifted date and sets the
                     ' template's hour and minute with zero seconds.
-                    dteTempDateStore = New Date(dteTempDateStore.Year, dteTempDateStore.Month, dteTempDateStore.Day, .EstStartDateTime.Hour, .EstStartDateTime.Minute, 0)
+                    .EstStartDateTime = New Date(dteTempDateStore.Year, dteTempDateStore.Month, dteTempDateStore.Day, .EstStartDateTime.Hour, .EstStartDateTime.Minute, 0)
                     dteTempDateStore = dteManifestDate.AddDays(DateDiff(DateInterval.Day, .DateEntered, .EstFinishDateTime))
                     dteTempDateStore = New Date(dteTempDateStore.Year, dteTempDateStore.Month, dteTempDateStore.Day, .EstFinishDateTime.Hour, .EstFinishDateTime.Minute, 0)
                     .EstFinishDateTime = dteTempDateStore
-                    ' This reads the template's start hour and minute. It comes after the finish
-                    ' calculation, which also depended on the old start values.
-                    .EstStartDateTime = dteManifestDate.AddHours(.EstStartDateTime.Hour).AddMinutes(.EstStartDateTime.Minute)
                     .DateEntered = dteManifestDate
                 End If
                 ' The new manifest always starts in the status found under the code

@@ -50,6 +50,24 @@ Public Class AutoManifestTests
     End Sub
 
     <Fact>
+    Public Sub ManifestFromATemplateThatStartsTheDayAfterItsEntryKeepsThatDayForItsStartAndFinish()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
+        SeedManifestNumbering(typConnection)
+        Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(SeedDepot(typConnection, "SYD"), 0)
+        typTemplate.EstStartDateTime = #1/6/2026 8:00:00 AM#
+        typTemplate.EstFinishDateTime = #1/6/2026 5:00:00 PM#
+        Assert.True(clsTMS_ManifestTemplate.InsertTMS_Manifest(typTemplate, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.True(clsTMS_ManifestTemplate.CreateManifest(typTemplate.ID, #3/9/2026#, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim rManifest As DataRow = Assert.Single(typConnection.dbcConnector.GetDataSet("SELECT [EstStartDateTime], [EstFinishDateTime] FROM [TMS_Manifest]").Tables(0).Rows.Cast(Of DataRow)())
+        Assert.Equal(#3/10/2026 8:00:00 AM#, CDate(rManifest("EstStartDateTime")))
+        Assert.Equal(#3/10/2026 5:00:00 PM#, CDate(rManifest("EstFinishDateTime")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ConsignmentsGoOntoTheirDeliveryRunsManifestInDropOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
