@@ -268,7 +268,7 @@ Partial Public Class clsBatchCard
 							' Manufacture date is set to the completion date without its time.
 							' This happens when the batch card default says so or when the
 							' traceability rule requires the date.
-							If CLng(Val(_typDefault.GetValue("POPULATE_MFG_DATE", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Description) _
+							If CLng(Val(_typDefault.GetValue("POPULATE_MFG_DATE", clsDefaultValueVar.EnumReturnValue.DefaultValue))) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) _
 							  Or typProductTraceRule.ManufactureDateRequired = True Then
 								typTrans.MfgDate = .CompletionDate.Date
 							End If

@@ -358,11 +358,11 @@ Partial Public Class clsImport : Implements System.IDisposable
       If _dtvParamTaxCode Is Nothing Then _dtvParamTaxCode = _typConnection.dbcConnector.GetDataView("SELECT ID, Code, Description, NumField1 FROM Param WHERE Param = 'TAX'")
 
       If _typDefaultCreditorInvoice Is Nothing Then _typDefaultCreditorInvoice = New clsDefaultValueVar(_typConnection, "CREDITOR_INVOICE")
-      ' Val turns a non-numeric setting into 0, so such a setting is treated as Yes only if the
-      ' Yes value is itself 0.
-      _bShowTaxInclusive = Val(_typDefaultCreditorInvoice.GetValue("SHOW_TAXINCLUSIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(_typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.Value)
+      ' Each setting holds the ID of the chosen YESNO row, so it is Yes when it equals the Yes
+      ' row's ID.
+      _bShowTaxInclusive = Val(_typDefaultCreditorInvoice.GetValue("SHOW_TAXINCLUSIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(_typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)
 
-      _bAutoInvoice = Val(_typDefaultCreditorInvoice.GetValue("AUTO_CREDITORINVOICENO", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(_typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.Value)
+      _bAutoInvoice = Val(_typDefaultCreditorInvoice.GetValue("AUTO_CREDITORINVOICENO", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(_typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)
 
       ' Progress steps once per row, matching the single increment at the end of the loop.
       ProgressReset(_dtImportedData.Rows.Count)
@@ -489,7 +489,7 @@ Partial Public Class clsImport : Implements System.IDisposable
         End If
 
         ' Tax-inclusive amount and tax code are only read when the CREDITOR_INVOICE default
-        ' SHOW_TAXINCLUSIVE equals the Yes value. Otherwise _LineInclTaxAmt_, _TaxCodeID_ and
+        ' SHOW_TAXINCLUSIVE is Yes. Otherwise _LineInclTaxAmt_, _TaxCodeID_ and
         ' _TaxPerc_ stay empty, even when the spreadsheet has those columns.
         If _bShowTaxInclusive Then
 

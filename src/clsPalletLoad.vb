@@ -158,8 +158,8 @@ Public Class clsPalletLoad
             Dim typPDADefaultValue = New clsDefaultValueVar(typConnection, "PDA_WAREHOUSING")
             Dim bCalcGSTBeforeQty As Boolean
 
-            bAllowNegativeStock = (Val(typDefaultValue.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, 1, ManageParameters.ReturnTypes.Value))
-            bCalcGSTBeforeQty = (Val(typSalesDefaultValue.GetValue("CALC_GST_BEFORE_APPLY_QTY", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, 1, ManageParameters.ReturnTypes.Value))
+            bAllowNegativeStock = (Val(typDefaultValue.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, 1, ManageParameters.ReturnTypes.ID))
+            bCalcGSTBeforeQty = (Val(typSalesDefaultValue.GetValue("CALC_GST_BEFORE_APPLY_QTY", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, 1, ManageParameters.ReturnTypes.ID))
             dctPallets = GetPalletLoadOrders(typPalletLoad, typConnection)
             ' Nothing comes back only after GetPalletLoadOrders has already reported an exception.
             If dctPallets Is Nothing Then Return False
@@ -251,7 +251,7 @@ Public Class clsPalletLoad
 
             ' Dockets print before UpdateWMS_PalletLoad commits, while the transaction is still
             ' open.
-            If Val(typPDADefaultValue.GetValue("PRINT_DESPATCH_DOCKET", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, 1, ManageParameters.ReturnTypes.Value) Then
+            If Val(typPDADefaultValue.GetValue("PRINT_DESPATCH_DOCKET", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, 1, ManageParameters.ReturnTypes.ID) Then
                 Dim typReport = New clsICSForms(typConnection, enumICSFormsReportItem.SalesOrderDespatchDocket, enumICSFormsOutputDestination.DirectToPrinter)
                 typReport.Criteria("SalesOrderID") = dctPallets.Keys.ToList
                 typReport.SetLegacyArguments(dctPallets.Keys.ToArray, prgProgress, lblProgress)

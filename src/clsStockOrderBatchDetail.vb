@@ -586,9 +586,9 @@ Public Class clsStockOrderBatchDetail
       Dim sSQL As String = ""
       Dim defaultValue As New clsDefaultValueVar(typConnection, "WMS_GEN_DEFAULTS")
       Dim bNegativeAllowed As Boolean
-      ' ALLOW_NEGATIVE counts as on only when its value equals the Yes value; anything else,
+      ' ALLOW_NEGATIVE counts as on only when its value equals the ID of the Yes row; anything else,
       ' including a missing default, turns it off.
-      If Val(defaultValue.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.Value) Then
+      If Val(defaultValue.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
         bNegativeAllowed = True
       Else
         bNegativeAllowed = False
