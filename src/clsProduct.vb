@@ -376,8 +376,8 @@ Public Class clsProduct
             End If
 
             ' The FileMaker ID is auto-numbered only when the PRODUCT default SHOW_FILEMAKERID
-            ' equals the numeric value configured for Yes.
-            bSowFileMakerID = Val(typProductDefaults.GetValue("SHOW_FILEMAKERID", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.NumField1)
+            ' equals the ID of the Yes row.
+            bSowFileMakerID = Val(typProductDefaults.GetValue("SHOW_FILEMAKERID", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)
 
             With typProduct
                 Dim sParamID As String = "@@ProductID"
@@ -675,7 +675,7 @@ Public Class clsProduct
             Dim typCurrentProductDefaults As New clsDefaultValueVar(typConnection, "Product")
             ' Custom fields are loaded only when the PRODUCT default USE_PRODUCT_CUSTOM_FIELDS is
             ' Yes.
-            If typCurrentProductDefaults.GetValue_DefaultValue("USE_PRODUCT_CUSTOM_FIELDS") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.NumField1) Then
+            If typCurrentProductDefaults.GetValue_DefaultValue("USE_PRODUCT_CUSTOM_FIELDS") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                 Call PopulateCustomFields(typConnection, typProduct)
             End If
 
@@ -741,7 +741,7 @@ Public Class clsProduct
 
             Dim typCurrentProductDefaults As New clsDefaultValueVar(typConnection, "Product")
             ' The default is read once for the whole list rather than once per product.
-            Dim bUseCustomFields As Boolean = (typCurrentProductDefaults.GetValue_DefaultValue("USE_PRODUCT_CUSTOM_FIELDS") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.NumField1))
+            Dim bUseCustomFields As Boolean = (typCurrentProductDefaults.GetValue_DefaultValue("USE_PRODUCT_CUSTOM_FIELDS") = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID))
 
             For Each typProduct As cls_Product In arProducts
                 If bUseCustomFields Then

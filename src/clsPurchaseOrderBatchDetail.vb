@@ -460,8 +460,8 @@ Public Class clsPurchaseOrderBatchDetail
 
             Dim typDefault As New clsDefaultValueVar(typConnection, "WMS_GEN_DEFAULTS")
             ' Negative stock is allowed only when the ALLOW_NEGATIVE default equals the
-            ' numeric value configured for Yes; any other value blocks it.
-            If Val(typDefault.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.NumField1)) Then
+            ' ID of the Yes row; any other value blocks it.
+            If Val(typDefault.GetValue("ALLOW_NEGATIVE", clsDefaultValueVar.EnumReturnValue.DefaultValue)) = CDbl(clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID)) Then
                 bAllowNegative = True
             Else
                 bAllowNegative = False
