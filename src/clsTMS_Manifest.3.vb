@@ -426,9 +426,8 @@ Partial Public Class clsTMS_Manifest
             ' PickupDate therefore ends up equal to the actual pickup date, whether it was already
             ' set or is being set now.
             sSQL &= "   SET ActualPickupDate = ISNULL(ActualPickupDate, GetDate()) " & vbNewLine
-            ' PickupDate is overwritten only when the consignment default matches the numeric
-            ' value of the Yes setting.
-            If _typConsignmentDefaults.GetValue_DefaultValue("USE_ACTUAL_PICKUP_DELIVERY_DATES") = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.Code)) Then
+            ' PickupDate is overwritten only when the consignment default is Yes.
+            If _typConsignmentDefaults.GetValue_DefaultValue("USE_ACTUAL_PICKUP_DELIVERY_DATES") = Val(clsYesNoVar.GetValue(typConnection, YesNoType.Yes, ReturnTypes.ID)) Then
                 sSQL &= "  , PickupDate = ISNULL(ActualPickupDate, GetDate()) " & vbNewLine
             End If
             sSQL &= " FROM TMS_ManifestLine AS MTRK " & vbNewLine

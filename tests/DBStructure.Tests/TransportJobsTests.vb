@@ -96,6 +96,36 @@ Public Class TransportJobsTests
     End Sub
 
     <Fact>
+    Public Sub DevicePickupTakesItsActualDateAsThePickupDateWhenTheConsignmentDefaultSaysSo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim fldDefaults As Reflection.FieldInfo = GetType(clsTMS_Manifest).GetField("_typConsignmentDefaults", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        fldDefaults.SetValue(Nothing, Nothing)
+        Try
+            ProductTests.AddPreference(typConnection, "CONSIGNMENT", "USE_ACTUAL_PICKUP_DELIVERY_DATES", clsYesNoVar.Yes(typConnection))
+            TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
+            Dim dicStatus As Dictionary(Of e_TrackingStatus, Long) = AddTrackingStatuses(typConnection)
+            AddCode(typConnection, "BARCODE_SCAN_ACTION", "PICKEDUP", eBarcodeScanAction.PickedUp)
+            Dim lManifestID As Long = Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DriverID], [FromDepotID], [ToDepotID]) VALUES ('M1', 5, 2, 4)")
+            Dim lItemID, lPlanningID As Long
+            Dim lLineID As Long = AddPickup(typConnection, "CN000001", lManifestID, dicStatus(e_TrackingStatus.Scheduled), lItemID, lPlanningID)
+            Dim lConsignmentID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ConsignmentID] FROM [TMS_ManifestLine] WHERE [ID] = " & lLineID).Rows(0)(0))
+            Add(typConnection, "UPDATE [TMS_Consignment] SET [PickupDate] = '2026-03-01 08:00:00' WHERE [ID] = @p0", lConsignmentID)
+            Dim dtArrived As New Date(2026, 3, 2, 9, 15, 0)
+            Assert.True(clsTMSPOP.InsertTMS_POP(New cls_TMSPOP With {.DriverID = 5, .ReasonNote = "ok", .ConsignmentID = lConsignmentID, .ManifestID = lManifestID, .DateTime = dtArrived, .DateArrived = dtArrived}, typConnection))
+            Assert.True(clsTMSPOPCNItemLine.InsertTMS_POP_CNItemLine(New cls_TMS_POP_CNItemLine With {.POPID = typConnection.dbcConnector.Identity(), .CNItemLineID = lItemID, .ManifestLineID = lLineID, .ReasonNote = "ok"}, typConnection))
+
+            Assert.True(clsTMSPOP.ProcessPDAPickups(typConnection))
+
+            Dim rConsignment As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [PickupDate], [ActualPickupDate] FROM [TMS_Consignment] WHERE [ID] = " & lConsignmentID).Rows(0)
+            Assert.Equal(CDate(rConsignment("ActualPickupDate")), CDate(rConsignment("PickupDate")))
+            Assert.NotEqual(#3/1/2026 8:00:00 AM#, CDate(rConsignment("PickupDate")))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            fldDefaults.SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RejectedDevicePickupIsTakenOffTheManifestAndWaitsForPickupAgain()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
