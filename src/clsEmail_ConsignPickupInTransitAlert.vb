@@ -88,7 +88,7 @@ Public Class clsEmail_ConsignPickupInTransitAlert
             htbKeyValues.Add("<<SENDERNAME>>", strSenderName)
             
             typEmailLogLine.CC = typEmailTemplate.CCEmail
-            typEmailLogLine.BCC = typEmailLogLine.BCC
+            typEmailLogLine.BCC = typEmailTemplate.BCCEmail
             typEmailLogLine.ReplyTo = typEmailTemplate.ReplyTo
             typEmailLogLine.RefNo = CStr(typConsignment.ID)
             typEmailLogLine.Sender = typEmailTemplate.Sender

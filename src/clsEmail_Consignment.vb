@@ -70,7 +70,7 @@ Public Class clsEmail_Consignment
         End If
 
         .CC = typEmailTemplate.CCEmail
-        .BCC = typEmailLogLine.BCC
+        .BCC = typEmailTemplate.BCCEmail
         .ReplyTo = typEmailTemplate.ReplyTo
 
         ' Placeholders are replaced in turn and any absent one is left as is. For example,

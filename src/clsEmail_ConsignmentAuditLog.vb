@@ -172,8 +172,7 @@ Public Class clsEmail_ConsignmentAuditLog
 
     ''' <summary>
     ''' Sender is the depot's address of the template sender type when one exists, otherwise the
-    ''' template sender. BCC keeps whatever the log line already holds, while CC and ReplyTo come
-    ''' from the template.
+    ''' template sender. CC, BCC and ReplyTo come from the template.
     ''' </summary>
     Public Shared Function GetEmailLogLines(ByVal sRefNo As String, ByVal typEmailReceivers As List(Of cls_Email), ByVal typEmailTemplate As cls_EmailDocumentTemplate, ByVal typEmailLogLine As cls_EmailLogLines, ByVal typConnection As clsConnectionVars, ByVal lDepotID As Long) As List(Of cls_EmailLogLines)
 
@@ -199,7 +198,7 @@ Public Class clsEmail_ConsignmentAuditLog
                     .Sender = typEmailTemplate.Sender
                 End If
                 .CC = typEmailTemplate.CCEmail
-                .BCC = typEmailLogLine.BCC
+                .BCC = typEmailTemplate.BCCEmail
                 .ReplyTo = typEmailTemplate.ReplyTo
                 .RefNo = sRefNo
 

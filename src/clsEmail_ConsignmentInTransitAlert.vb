@@ -98,7 +98,7 @@ Public Class clsEmail_ConsignmentInTransitAlert
             htbKeyValues.Add("<<RECEIVERNAME>>", strReceiverName)
 
             typEmailLogLine.CC = typEmailTemplate.CCEmail
-            typEmailLogLine.BCC = typEmailLogLine.BCC
+            typEmailLogLine.BCC = typEmailTemplate.BCCEmail
             typEmailLogLine.ReplyTo = typEmailTemplate.ReplyTo
             typEmailLogLine.RefNo = CStr(typConsignment.ID)
             typEmailLogLine.Sender = typEmailTemplate.Sender

@@ -45,11 +45,13 @@ Public Class EmailJobsMoreTests
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment, EnumEmailLogDetailRunType.ConsignmentNote)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_ForDebtor, "MAILMERGE_CONSIGNMENT", "Consignment <<CONSIGNMENTNO>> for <<CUSTOMERNO>>", "CN_<<CONSIGNMENTNO>>")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [EmailTemplate] SET [BCCEmail] = 'records@example.test'"))
         Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"))
 
         Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForDebtor, typConsignment.Consignment_Number))
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "Consignment CN000001 for ACME", "CN_CN000001.pdf", "freight@acme.test")
+        Assert.Equal("records@example.test", typConnection.dbcConnector.GetDataTable("SELECT [BCC] FROM [EmailLogLines]").Rows(0)(0).ToString)
     End Sub
 
     <Fact>
@@ -82,6 +84,7 @@ Public Class EmailJobsMoreTests
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_InTransit_Alert, EnumEmailLogDetailRunType.Consignment_InTransit_Alert)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_InTransit_Alert, "MAILMERGE_CONSIGNMENT_ALERT", "<<CONSIGNMENTNO>> from <<SENDERNAME>> is on its way", "CN_<<CONSIGNMENTNO>>")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [EmailTemplate] SET [BCCEmail] = 'records@example.test'"))
         SwitchOn(typConnection, "CONSIGNMENT_IN_TRANSIT_ALERT")
         Dim lReceiverID As Long = AddSenderReceiver(typConnection, "R1", "goods-in@receiver.test")
         Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0, lReceiverID)
@@ -89,6 +92,7 @@ Public Class EmailJobsMoreTests
         Assert.True(New clsEmailLog.ConsignmentInTransitAlert(typConnection).EmailConsignmentInTransitAlert(typConsignment.ID))
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 from Acme Pty Ltd is on its way", "CN_CN000001", "goods-in@receiver.test")
+        Assert.Equal("records@example.test", typConnection.dbcConnector.GetDataTable("SELECT [BCC] FROM [EmailLogLines]").Rows(0)(0).ToString)
     End Sub
 
     <Fact>
@@ -96,6 +100,7 @@ Public Class EmailJobsMoreTests
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_Pickup_InTransit_Alert, EnumEmailLogDetailRunType.Consignment_Pickup_InTransit_Alert)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_Pickup_InTransit_Alert, "MAILMERGE_CONSIGNMENT_ALERT", "<<CONSIGNMENTNO>> is picked up", "CN_<<CONSIGNMENTNO>>")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [EmailTemplate] SET [BCCEmail] = 'records@example.test'"))
         SwitchOn(typConnection, "CONSIGNMENT_PICKUP_IN_TRANSIT_ALERT")
         Dim lSenderID As Long = AddSenderReceiver(typConnection, "S1", "dock@sender.test")
         Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), lSenderID)
@@ -103,6 +108,7 @@ Public Class EmailJobsMoreTests
         Assert.True(New clsEmailLog.ConsignmentPickupInTransitAlert(typConnection).EmailConsignmentPickupInTransitAlert(typConsignment.ID))
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 is picked up", "CN_CN000001", "dock@sender.test")
+        Assert.Equal("records@example.test", typConnection.dbcConnector.GetDataTable("SELECT [BCC] FROM [EmailLogLines]").Rows(0)(0).ToString)
     End Sub
 
     <Fact>
@@ -142,6 +148,7 @@ Public Class EmailJobsMoreTests
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_AuditLog, EnumEmailLogDetailRunType.Consignment_AuditLog)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_AuditLog, "MAILMERGE_CONSIGNMENT_AUDIT_LOG", "Scan audit at <<DEPOTCODE>>", "Audit")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [EmailTemplate] SET [BCCEmail] = 'records@example.test'"))
         Dim lDepotID As Long = AddDepot(typConnection, "night-shift@depot.test")
         ' The device queued an audit-log report, and its scan was logged at the depot under that queue entry.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PDA_ManifestQueue] ([UpdateType]) VALUES (@Type)", New Hashtable From {{"@Type", CInt(e_ManifestQueueAction.EmailAuditLogReport)}}))
@@ -151,6 +158,7 @@ Public Class EmailJobsMoreTests
         Assert.True(New clsEmailLog.ConsignmentAuditLog(typConnection).EmailConsignmentAuditLog(lQueueID))
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "Scan audit at SYD", "Audit", "night-shift@depot.test")
+        Assert.Equal("records@example.test", typConnection.dbcConnector.GetDataTable("SELECT [BCC] FROM [EmailLogLines]").Rows(0)(0).ToString)
     End Sub
 
     <Fact>
