@@ -78,9 +78,9 @@ Public Class clsBankAccount_ML
                 sSql &= " [Notes]" & " = " & typConnection.dbcConnector.Str2SQL(.Notes) & ", "
                 sSql &= " [LanguageID]" & " = " & typConnection.chlHandler.Language.CurrentLanguageID & " "
                 sSql &= " WHERE "
-                sSql &= " [ID] "
+                sSql &= " [BankAccountID] "
                 sSql &= " = "
-                sSql &= .ID
+                sSql &= .ID & " AND [LanguageID] = " & typConnection.chlHandler.Language.CurrentLanguageID
             End With
         Catch ex As Exception
             sSql = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod().Name & "'"
