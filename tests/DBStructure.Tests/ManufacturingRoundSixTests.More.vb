@@ -248,17 +248,21 @@ Partial Public Class ManufacturingRoundSixTests
         Assert.Matches("^\S+ \S+ frmQA_PropertySet_4: Viscosity$", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    <Fact>
-    Public Sub NewMasterBatchWhoseSubBatchFallsBelowItsWorkCentresMinimumIsForcedToTheMinimum()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lBase As Long = FormulaTests.SeedProduct(typConnection, "BASE"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+    ''' <summary>
+    ''' Paint made from a base (50 of base to 100 of paint) that its own formula makes on MIX2, at no less than 150 a batch;
+    ''' a new master batch of decPaintQty paint goes through the capacity check, the user taking the higher quantity (the
+    ''' box's default answer). Returns the quantities forced up; lBase is the base product.
+    ''' </summary>
+    Friend Shared Function CheckNewPaintMasterCapacity(ByVal typConnection As clsConnectionVars, ByVal decPaintQty As Decimal, ByRef lBase As Long) As List(Of clsBatchCard.clsForceBatchQty)
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long
+        lBase = FormulaTests.SeedProduct(typConnection, "BASE")
+        lResin = FormulaTests.SeedProduct(typConnection, "RESIN")
         Dim lKG As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lPaint).Tables(0).Rows(0)(0))
         Dim typBase As New cls_FML_Formula With {.Code = "BASE", .Description = "Base", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
         typBase.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .SortingPosition = 1, .ProductID = lResin, .Quantity = 100, .UOMID = lKG})
         typBase.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lBase, .IsDefault = 1})
         Assert.True(clsFormula.InsertFML_Formula(typBase, False, typConnection))
         Assert.True(clsProcedure.InsertFML_Procedure(New cls_FML_Procedure With {.FormulaID = typBase.ID, .Hours = 1}, typConnection))
-        ' 100 of paint takes 50 of base, made by its own formula on MIX2, which makes at least 150 a batch.
         Dim typPaint As New cls_FML_Formula With {.Code = "PAINT", .Description = "Paint", .DefaultEntry = 1, .BaseQty = 100, .UOMID = lKG}
         typPaint.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .SortingPosition = 1, .ProductID = lBase, .Quantity = 50, .UOMID = lKG, .OtherFormulaID = typBase.ID})
         typPaint.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lPaint, .IsDefault = 1})
@@ -267,20 +271,28 @@ Partial Public Class ManufacturingRoundSixTests
         Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
         Assert.True(clsFMWorkCentre.InsertFML_FMWorkCentre(New cls_FML_FMWorkCentre With {.FormulaID = typBase.ID, .WorkCentreID = typCentre.ID, .IsDefault = YesNoType.Yes, .MinQuantity = 150}, typConnection))
         Dim lstCentres As New List(Of cls_FML_FMWorkCentre) From {clsFMWorkCentre.GetFML_FMWorkCentre(CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_FMWorkCentre]").Tables(0).Rows(0)(0)), typConnection, True)}
-        Dim typMaster As New cls_FML_MasterBatch With {.ProductID = lPaint, .Quantity = 100, .UOMID = lKG}
-        typMaster.BatchLines = {New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 100, .FormulaQty = 100, .UOMID = lKG, .WarehouseID = 3, .FormulaID = typPaint.ID,
+        Dim typMaster As New cls_FML_MasterBatch With {.ProductID = lPaint, .Quantity = decPaintQty, .UOMID = lKG}
+        typMaster.BatchLines = {New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = decPaintQty, .FormulaQty = decPaintQty, .UOMID = lKG, .WarehouseID = 3, .FormulaID = typPaint.ID,
                                                               .Formula = clsFormula.GetFML_Formula(typPaint.ID, typConnection)}}
         Dim lstForced As List(Of clsBatchCard.clsForceBatchQty) = Nothing
         ' Procedures and wastage are cached a formula ID at a time for the process.
         clsProcedure.ClearProcedureCache(typConnection)
         clsFML_Wastage.ClearWastageCache(typConnection)
         Try
-            ' The user takes the higher quantity (the box's default answer).
             Assert.True(clsMasterBatch.CapacityCheckForNewMaster(typMaster, lstCentres, typConnection, 0D, 1, lstForced))
         Finally
             clsProcedure.ClearProcedureCache(typConnection)
             clsFML_Wastage.ClearWastageCache(typConnection)
         End Try
+        Return lstForced
+    End Function
+
+    <Fact>
+    Public Sub NewMasterBatchWhoseSubBatchFallsBelowItsWorkCentresMinimumIsForcedToTheMinimum()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lBase As Long
+        ' 100 of paint takes 50 of base.
+        Dim lstForced As List(Of clsBatchCard.clsForceBatchQty) = CheckNewPaintMasterCapacity(typConnection, 100, lBase)
 
         Assert.Equal(lBase & " 150", String.Join(";", lstForced.Select(Function(f) f.ProductID & " " & f.NewQTY.ToString("0"))))
         ' The one message asked: 150 or 0 kilograms of base.

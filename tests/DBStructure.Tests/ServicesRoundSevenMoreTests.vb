@@ -4,16 +4,22 @@
 ''' </summary>
 Public Class ServicesRoundSevenMoreTests
 
-    ''' <summary>A grid printed through the report tool (bUseDevExpress) answers True once its preview has been shown, as the listing path does.</summary>
-    <Fact>
-    Public Sub AGridPrintedThroughTheReportToolReportsSuccessAfterItsPreview()
-        Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
+    ''' <summary>A grid of one visible column, Code, holding one product code.</summary>
+    Private Shared Function ProductCodeGrid() As ICSGrid.XtraDBGrid
         Dim grdList As New ICSGrid.XtraDBGrid
         CType(grdList.MainView, ICSGrid.XtraDBGridView).Columns.AddVisible("Code").Width = 120
         Dim tblList As New DataTable("List")
         tblList.Columns.Add("Code")
         tblList.Rows.Add("P7")
         grdList.DataSource = New DataView(tblList)
+        Return grdList
+    End Function
+
+    ''' <summary>A grid printed through the report tool (bUseDevExpress) answers True once its preview has been shown, as the listing path does.</summary>
+    <Fact>
+    Public Sub AGridPrintedThroughTheReportToolReportsSuccessAfterItsPreview()
+        Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
+        Dim grdList As ICSGrid.XtraDBGrid = ProductCodeGrid()
 
         Dim iPreviews As Integer
         Dim bPrinted As Boolean
@@ -28,12 +34,7 @@ Public Class ServicesRoundSevenMoreTests
     <Fact>
     Public Sub AGridPrintedThroughItsLayoutOnlyCallIsPreviewed()
         Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
-        Dim grdList As New ICSGrid.XtraDBGrid
-        CType(grdList.MainView, ICSGrid.XtraDBGridView).Columns.AddVisible("Code").Width = 120
-        Dim tblList As New DataTable("List")
-        tblList.Columns.Add("Code")
-        tblList.Rows.Add("P7")
-        grdList.DataSource = New DataView(tblList)
+        Dim grdList As ICSGrid.XtraDBGrid = ProductCodeGrid()
 
         Dim iPreviews As Integer
         Dim bPrinted As Boolean
