@@ -14860,6 +14860,12 @@ VALUES ('prnManifestDGPrintQuery',
     '', 0, GETDATE(), 0, 0, 0, 0, 'A manifest''s dangerous-goods lines for its DG declaration: %ManifestID% the manifest.', 'Manifest DG declaration')
 GO
 
+-- ---- Print layouts: transport, services and shared printouts ----
+
+-- ---- Print layouts: warehouse and manufacturing printouts ----
+
+-- ---- Print layouts: orders, POS and finance printouts ----
+
 -- ==== The shared classes (codes, files, SMS, employees, preferences, ...): tables, functions and stored statements ====
 -- Stored statement grdStockPutawayProduct (clsPutAwayLine.GetPutAwayLines): the product lines of a put-away (%PutAwayID%),
 -- every column Populate_WMS_PutAwayLine reads, with the product and unit the grid shows (%LangID%) and its tick column (%IsSelected%).
@@ -14883,5 +14889,11 @@ CREATE TABLE [Employee_Types] (
     [ParamID] INT NOT NULL DEFAULT 0
 )
 GO
+
+-- ==== Numbering: the AUTO_NUMBER row of each number src/ draws ====
+
+-- ==== Code lists read by an enum value: transport, warehouse and manufacturing ====
+
+-- ==== Code lists read by an enum value: finance, orders, services and the shared classes ====
 
 -- ==== End of the schema ====

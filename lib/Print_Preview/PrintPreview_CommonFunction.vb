@@ -8,17 +8,18 @@ Public NotInheritable Class PrintPreview_CommonFunction
     ''' <summary>
     ''' The part of sText that fits, word-wrapped, in a box dWidth wide and dHeight high (in the graphics'
     ''' page unit). szfSize receives the size that part takes and iCharsFitted how many characters of
-    ''' sText it holds, so the caller can go on from there. A word wider than the box is broken.
+    ''' sText it holds, so the caller can go on from there. A word wider than the box is broken, and
+    ''' at least one line is always taken, so a caller that goes on from iCharsFitted always moves on.
     ''' </summary>
     Public Shared Function GetWrapText(ByRef szfSize As SizeF, sText As String, dWidth As Double, dHeight As Double, grpGraph As BrickGraphics, fntFont As Font, ByRef iCharsFitted As Integer) As String
         iCharsFitted = 0
         szfSize = SizeF.Empty
-        If String.IsNullOrEmpty(sText) OrElse dWidth <= 0 OrElse dHeight <= 0 Then Return ""
+        If String.IsNullOrEmpty(sText) Then Return ""
         Dim sngLineHeight = grpGraph.MeasureString("Ag", fntFont).Height
         Dim sngMaxWidth As Single = 0
         Dim iLines As Integer = 0
         Dim iPos As Integer = 0
-        Do While iPos < sText.Length AndAlso (iLines + 1) * sngLineHeight <= dHeight
+        Do While iPos < sText.Length AndAlso (iLines = 0 OrElse (iLines + 1) * sngLineHeight <= dHeight)
             ' One line: whole words while they fit, up to a line break.
             Dim iLineEnd = iPos
             Dim sngLineWidth As Single = 0

@@ -149,11 +149,16 @@ Friend NotInheritable Class ReportLayout
             End Select
             If Not IsTrue(Attr(xmlItem, "WRAP-TEXT")) Then sf.FormatFlags = StringFormatFlags.NoWrap
             sText = sText.Replace("<br>", vbCrLf).Replace("<BR>", vbCrLf)
+            ' Drawn in pixels: Mono's GDI+ draws nothing into a layout box given in millimetres.
+            Dim state = g.Save()
+            g.PageUnit = GraphicsUnit.Pixel
+            Dim sngPixels As Single = g.DpiX / 25.4F
             If sngW > 0 Then
-                g.DrawString(sText, fnt, br, New RectangleF(sngX, sngY, sngW, If(sngH > 0, sngH, 1000)), sf)
+                g.DrawString(sText, fnt, br, New RectangleF(sngX * sngPixels, sngY * sngPixels, sngW * sngPixels, If(sngH > 0, sngH, 1000) * sngPixels), sf)
             Else
-                g.DrawString(sText, fnt, br, sngX, sngY, sf)
+                g.DrawString(sText, fnt, br, sngX * sngPixels, sngY * sngPixels, sf)
             End If
+            g.Restore(state)
         End Using
     End Sub
 

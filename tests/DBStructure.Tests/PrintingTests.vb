@@ -37,8 +37,8 @@ Public Class PrintingTests
         typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
         Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
         ' A page opened by its header and closed by its footer, and one row a line.
-        AddFormatSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Order %OrderNo% by %EnteredByName%</LABEL>", 20, 100)
-        AddFormatSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL>", 8)
+        AddFormatSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%OrderNo%</LABEL><LABEL X=""10"" Y=""12"" WIDTH=""150"" HEIGHT=""6"">by %EnteredByName%</LABEL></HEADER>", 20, 100)
+        AddFormatSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "LINE_DETAILS", "<BODY><LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL></BODY>", 8)
         AddFormatSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintingTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
 
@@ -51,6 +51,7 @@ Public Class PrintingTests
 
         Assert.True(bPrinted)
         Assert.Equal(1, PdfPageCount(sFolder & "PO.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PO.pdf")(0), 10, 5, 150, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
