@@ -1079,8 +1079,8 @@ Public Class clsSupport_Notes
                     sNoteDesc = dtsTemp.Tables(0).Rows(0).Item("NoteDescription")
                     sReportedBy = dtsTemp.Tables(0).Rows(0).Item("ReportedBy")
                     lPriorityID = dtsTemp.Tables(0).Rows(0).Item("PriorityID")
-                    sPriority = clsParamVar.GetValue(typConnection, "SUPPORT_PRIORITY", ReturnTypes.Code, lPriorityID, ReturnTypes.Description, False, False)
-                    lImportance = clsParamVar.GetValue(typConnection, "SUPPORT_PRIORITY", ReturnTypes.Code, lPriorityID, ReturnTypes.NumField1, False, False)
+                    sPriority = clsParamVar.GetValue(typConnection, "SUPPORT_PRIORITY", ReturnTypes.ID, lPriorityID, ReturnTypes.Description, False, False)
+                    lImportance = clsParamVar.GetValue(typConnection, "SUPPORT_PRIORITY", ReturnTypes.ID, lPriorityID, ReturnTypes.NumField1, False, False)
 
                 ' Both an empty result and a read error end here, before Outlook is started.
                 Case Else

@@ -1,0 +1,75 @@
+''' <summary>
+''' The jobs that start Outlook or Excel through CreateObject (the stand-ins in stubs/Outlook and stubs/Excel):
+''' a support note's drafts for review, and an import's spreadsheets.
+''' </summary>
+Public Class OfficeProgramTests
+
+    ''' <summary>Runs the job and gives the text of the one Outlook draft it left in the draft folder (the temp folder).</summary>
+    Private Shared Function DraftOf(ByVal subJob As Action) As String
+        Dim lstBefore = Directory.GetFiles(Path.GetTempPath(), "Outlook draft *.txt")
+        subJob()
+        Dim sDraft As String = Assert.Single(Directory.GetFiles(Path.GetTempPath(), "Outlook draft *.txt").Except(lstBefore))
+        Dim sText As String = File.ReadAllText(sDraft)
+        File.Delete(sDraft)
+        Return sText
+    End Function
+
+    ''' <summary>
+    ''' A support note of debtor D01: number 000042, "Fix report", reported by Jo, 2.5 hours to charge, in a category whose
+    ''' code names the board's code ABC, with the priority and status given.
+    ''' </summary>
+    Private Shared Function AddNote(ByVal typConnection As clsConnectionVars, Optional ByVal lPriorityID As Long = 0, Optional ByVal lStatusID As Long = 0) As Long
+        Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D01', 'Acme')")
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SUPPORT_CATEGORY', @p0, 'Extras', 7)", "Support " & ChrW(&H2013) & " ABC Extra")
+        Return TransportLastJobsTests.Add(typConnection, "INSERT INTO [Support_Notes] ([TxnNo], [DebtorID], [NoteDescription], [ReportedBy], [CategoryID], [PriorityID], [StatusID], [ChargeHrs]) VALUES ('000042', @p0, 'Fix report', 'Jo', 7, @p1, @p2, 2.5)",
+                                          lDebtorID, lPriorityID, lStatusID)
+    End Function
+
+    Private Shared Function Flag(ByVal typConnection As clsConnectionVars, ByVal lNoteID As Long, ByVal sColumn As String) As Integer
+        Return CInt(typConnection.dbcConnector.GetDataSet("SELECT [" & sColumn & "] FROM [Support_Notes] WHERE [ID] = " & lNoteID).Tables(0).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub SupportCallDraftCopiesTheSupportDeskWithTheNotesNumberAndPriority()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPriorityID As Long = TestDatabase.AddParam(typConnection, "SUPPORT_PRIORITY", "HIGH", 2)
+        Dim lNoteID As Long = AddNote(typConnection, lPriorityID)
+
+        Dim sDraft As String = DraftOf(Sub() clsSupport_Notes.GenerateSupportOrModEmail(lNoteID, False, typConnection))
+
+        Assert.StartsWith("To: " & vbCrLf & "CC: support@helpdesk.example" & vbCrLf & "Subject: Support Call 42: Fix report" & vbCrLf, sDraft)
+        ' The body's message is given the priority's text and number.
+        Assert.EndsWith("Jo, Support Call, support call, 42, Fix report, HIGH, 2", sDraft)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PlannerTaskDraftGoesToThePlannersInboxAndMarksTheNoteSent()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lNoteID As Long = AddNote(typConnection)
+
+        Dim sDraft As String = DraftOf(Sub() clsSupport_Notes.GenerateLiquidPlannerTask(lNoteID, typConnection))
+
+        Assert.Equal("To: LIQUIDPLANNER_INBOX_ID@in.liquidplanner.com" & vbCrLf & "CC: " & vbCrLf & "Subject: 42 - D01 - Fix report,ABC,2.5" & vbCrLf & vbCrLf &
+                     "***Liquid Planner Task generated from ICS***", sDraft)
+        Assert.Equal(1, Flag(typConnection, lNoteID, "EmailedToLP"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub BoardTaskDraftGoesToTheBoardWithTheEstimatedHoursAndStatusAndMarksTheNoteSent()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddParam(typConnection, "SUPPORT_STATUS", "OPEN", 3)
+        Dim lNoteID As Long = AddNote(typConnection, lStatusID:=3)
+        ' The estimated hours are those of the lines of type 0.
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineType], [Hours]) VALUES (@p0, 0, 1), (@p0, 0, 2), (@p0, 1, 5)", lNoteID)
+
+        Dim sDraft As String = DraftOf(Sub() clsSupport_Notes.GenerateTrelloTask(lNoteID, typConnection))
+
+        Assert.Equal("To: TRELLO_BOARD_EMAIL@boards.trello.com" & vbCrLf & "CC: " & vbCrLf & "Subject: 42 - D01 - Fix report" & vbCrLf & vbCrLf &
+                     "Fix report, , 3hrs. , OPEN @ABC", sDraft)
+        Assert.Equal(1, Flag(typConnection, lNoteID, "EmailedToTRL"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
