@@ -191,7 +191,7 @@ Public Class CommunicationTests
     ''' An IMS product import template: its destination type row, two column types (product code and
     ''' short description) and the two template fields that map the file columns Code and Name to them.
     ''' </summary>
-    Private Shared Function AddProductImportTemplate(typConnection As clsConnectionVars) As Long
+    Friend Shared Function AddProductImportTemplate(typConnection As clsConnectionVars) As Long
         Dim lDestinationID = AddEnumParam(typConnection, "IMPORT_GENERAL_DESTINATION_TYPE", "IMS_PRODUCT", 0)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField9] = @Enum WHERE [ID] = @ID", New Hashtable From {{"@Enum", CInt(clsImport.enumImportGenDestinationType.IMS_Product)}, {"@ID", lDestinationID}}))
         Dim lCodeTypeID = AddEnumParam(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", "PRODUCT_CODE", clsImport.enumImportTemplateColumnType.ProductCode)

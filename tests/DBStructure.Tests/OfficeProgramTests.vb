@@ -1,3 +1,5 @@
+Imports NPOI.SS.UserModel
+
 ''' <summary>
 ''' The jobs that start Outlook or Excel through CreateObject (the stand-ins in stubs/Outlook and stubs/Excel):
 ''' a support note's drafts for review, and an import's spreadsheets.
@@ -69,6 +71,73 @@ Public Class OfficeProgramTests
         Assert.Equal("To: TRELLO_BOARD_EMAIL@boards.trello.com" & vbCrLf & "CC: " & vbCrLf & "Subject: 42 - D01 - Fix report" & vbCrLf & vbCrLf &
                      "Fix report, , 3hrs. , OPEN @ABC", sDraft)
         Assert.Equal(1, Flag(typConnection, lNoteID, "EmailedToTRL"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>Loads the file into an IMS product import through the template and checks its rows, as the import screen does.</summary>
+    Private Shared Sub LoadAndProcess(ByVal objImport As clsImport, ByVal sFile As String, ByVal lRows As Long)
+        Assert.True(objImport.LoadInputFile(sFile))
+        Dim grdImported As New ICSGrid.XtraDBGrid
+        objImport.DisplayInGrid(grdImported)
+        Assert.True(objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView)))
+        Assert.Equal(lRows, objImport.ImportValidRows)
+    End Sub
+
+    <Fact>
+    Public Sub ImportsSampleTemplateIsSavedAsAWorkbookOfTheSampleHeadersAndTheColumnDefinitions()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "template-" & Guid.NewGuid().ToString("N"))).FullName
+        Try
+            File.WriteAllText(Path.Combine(sFolder, "in.csv"), "Code,Name" & vbCrLf & "BOLT10,Bolt 10 mm" & vbCrLf)
+            Using objImport As New clsImport(clsImport.enumImportGenDestinationType.IMS_Product, typConnection)
+                objImport.TemplateID = CommunicationTests.AddProductImportTemplate(typConnection)
+                LoadAndProcess(objImport, Path.Combine(sFolder, "in.csv"), 1)
+
+                Dim sSaved As String = ""
+                Assert.True(TransportScreenJobsTests.RunAnsweringSaveDialog(Function() objImport.SaveSampleTemplateFormat(sSaved), Path.Combine(sFolder, "sample.xls")))
+                Assert.Equal(Path.Combine(sFolder, "sample.xls"), sSaved)
+            End Using
+
+            Using fstSaved As FileStream = File.OpenRead(Path.Combine(sFolder, "sample.xls"))
+                Dim iwbSaved As IWorkbook = New NPOI.HSSF.UserModel.HSSFWorkbook(fstSaved)
+                Dim fncRows = Function(sSheet As String) Enumerable.Range(0, iwbSaved.GetSheet(sSheet).LastRowNum + 1).Select(Function(r) String.Join("|", iwbSaved.GetSheet(sSheet).GetRow(r).Cells.Select(Function(c) c.StringCellValue))).ToArray()
+                Assert.Equal({"Sample template", "Column definitions"}, Enumerable.Range(0, iwbSaved.NumberOfSheets).Select(Function(i) iwbSaved.GetSheetName(i)).ToArray())
+                Assert.Equal({"Code|Name"}, fncRows("Sample template"))
+                Assert.Equal({"Column name|Column Type Description|Column ICS Description", "Code|PRODUCT_CODE|CODE", "Name|PRODUCT_SHORT_DESC|NAME"}, fncRows("Column definitions"))
+                ' The headers are bold.
+                Assert.True(iwbSaved.GetSheet("Sample template").GetRow(0).GetCell(1).CellStyle.GetFont(iwbSaved).IsBold)
+            End Using
+        Finally
+            Directory.Delete(sFolder, True)
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ProductsAreImportedFromASpreadsheetThroughATemplate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "OfficeProgramTests-" & Guid.NewGuid().ToString("N") & ".xlsx")
+        Dim iwbFile As IWorkbook = New NPOI.XSSF.UserModel.XSSFWorkbook()
+        Dim shtFile As ISheet = iwbFile.CreateSheet("Products")
+        For Each sRow In {"Code|Name", "BOLT10|Bolt 10 mm", "NUT10|Nut, 10 mm"}
+            Dim rowFile As IRow = shtFile.CreateRow(shtFile.PhysicalNumberOfRows)
+            For Each sCell In sRow.Split("|"c)
+                rowFile.CreateCell(Math.Max(rowFile.LastCellNum, 0)).SetCellValue(sCell)
+            Next
+        Next
+        Using fstFile As New FileStream(sFile, FileMode.Create)
+            iwbFile.Write(fstFile)
+        End Using
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.IMS_Product, typConnection)
+            objImport.TemplateID = CommunicationTests.AddProductImportTemplate(typConnection)
+            LoadAndProcess(objImport, sFile, 2)
+            Assert.True(objImport.SaveImportedTable(True))
+        End Using
+        File.Delete(sFile)
+
+        Dim tblProducts As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [Code], [ShortDescription] FROM [Product] ORDER BY [Code]").Tables(0)
+        Assert.Equal({"BOLT10|Bolt 10 mm", "NUT10|Nut, 10 mm"}, tblProducts.Rows.Cast(Of DataRow).Select(Function(r) r("Code").ToString & "|" & r("ShortDescription").ToString).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
