@@ -7181,6 +7181,40 @@ CREATE TABLE [FMS_BankAccount_ML] (
     [Notes] NVARCHAR(MAX) NULL
 )
 GO
+-- ---- Subcontractor invoice upload: table type and procedure (office) ----
+-- The rows clsTMS_SubcontractorInvoiceUpload.InsertSubcontractorInvoices(DataTable) sends as @SCUI: the public fields of
+-- cls_TMS_SubcontractorInvoiceUpload in their order (a table-valued parameter's columns go by position).
+CREATE TYPE [dbo].[TMS_SubcontractorInvoiceUploadType] AS TABLE (
+    [ID] BIGINT NOT NULL,
+    [SubcontractorCode] NVARCHAR(255) NULL,
+    [InvoiceNo] NVARCHAR(255) NULL,
+    [Charges] DECIMAL(18,4) NOT NULL,
+    [UploadDateTime] DATETIME NULL,
+    [ManifestNo] NVARCHAR(255) NULL,
+    [Processed] INT NOT NULL,
+    [ConsignmentNo] NVARCHAR(255) NULL,
+    [Reversed] INT NOT NULL,
+    [_SubcontractorID] BIGINT NULL,
+    [_ConsignmentID] BIGINT NULL,
+    [_ManifestID] BIGINT NULL,
+    [_ImportErrors] NVARCHAR(MAX) NULL
+)
+GO
+-- Stores an upload's rows as InsertSubcontractorInvoices(List) does: a row that reverses a stored upload (its ID, Reversed 1)
+-- overwrites that row with the charge negated; every other row is added as an active charge (Reversed 0).
+CREATE PROCEDURE [dbo].[InsertSubcontractorInvoices] @SCUI [dbo].[TMS_SubcontractorInvoiceUploadType] READONLY
+AS
+BEGIN
+    UPDATE U SET [SubcontractorCode] = S.[SubcontractorCode], [InvoiceNo] = S.[InvoiceNo], [ConsignmentNo] = S.[ConsignmentNo], [Charges] = -S.[Charges],
+        [UploadDateTime] = S.[UploadDateTime], [ManifestNo] = S.[ManifestNo], [Processed] = S.[Processed], [Reversed] = 1
+    FROM [TMS_SubcontractorInvoiceUpload] AS U INNER JOIN @SCUI AS S ON S.[ID] = U.[ID]
+    WHERE S.[ID] > 0 AND S.[Reversed] = 1
+    INSERT INTO [TMS_SubcontractorInvoiceUpload] ([SubcontractorCode], [InvoiceNo], [ConsignmentNo], [Charges], [UploadDateTime], [ManifestNo], [Processed], [Reversed])
+    SELECT [SubcontractorCode], [InvoiceNo], [ConsignmentNo], [Charges], [UploadDateTime], [ManifestNo], [Processed], 0
+    FROM @SCUI
+    WHERE NOT ([ID] > 0 AND [Reversed] = 1)
+END
+GO
 -- ==== Warehouse (WMS, RMS, AMS): tables, functions, procedures and stored statements ====
 -- Warehouse assets (AMS): asset products and their text by language, assets, sub-assets, asset transactions and depreciation.
 CREATE TABLE [AMS_Product] (

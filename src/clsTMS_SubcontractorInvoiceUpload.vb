@@ -461,6 +461,7 @@ Public Class clsTMS_SubcontractorInvoiceUpload
             cnConnection.Open()
             cmdCommand.ExecuteNonQuery()
             cnConnection.Close()
+            bResult = True
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try

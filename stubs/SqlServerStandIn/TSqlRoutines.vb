@@ -12,6 +12,7 @@
 ' BEGIN ... END, WHILE, cursors (DECLARE c CURSOR FOR ..., OPEN, FETCH NEXT ... INTO, CLOSE, DEALLOCATE), INSERT / UPDATE /
 ' DELETE / SELECT, EXEC, RAISERROR and RETURN. Not TRY ... CATCH,
 ' transactions of its own, or multi-statement table functions (RETURNS @t TABLE).
+' A CREATE TYPE batch (a table type, as a procedure's table-valued parameter names it) is kept the same way; it is not run.
 
 Friend Class TSqlRoutineParameter
     Public Name As String
@@ -65,8 +66,9 @@ Friend Module TSqlRoutines
     End Function
 
     ''' <summary>
-    ''' For a batch that is CREATE [OR ALTER] / ALTER FUNCTION or PROCEDURE: the statements that keep its text
-    ''' in [StandIn_Routines]. Nothing for any other batch.
+    ''' For a batch that is CREATE [OR ALTER] / ALTER FUNCTION or PROCEDURE, or CREATE TYPE (a table type, which a
+    ''' procedure's READONLY parameter names; kept, not run): the statements that keep its text in [StandIn_Routines].
+    ''' Nothing for any other batch.
     ''' </summary>
     Public Function DefinitionStatements(lst As List(Of Token)) As List(Of TSqlStatement)
         Dim i = NextSignificant(lst, -1)
@@ -75,13 +77,13 @@ Friend Module TSqlRoutines
         While i >= 0 AndAlso lst(i).IsWord("CREATE", "OR", "ALTER")
             i = NextSignificant(lst, i)
         End While
-        If i < 0 OrElse Not lst(i).IsWord("FUNCTION", "PROC", "PROCEDURE") Then Return Nothing
+        If i < 0 OrElse Not lst(i).IsWord("FUNCTION", "PROC", "PROCEDURE", "TYPE") Then Return Nothing
         Dim iKind As Integer = i
         i = NextSignificant(lst, i)
         Dim sName As String = ReadName(lst, i)
         Dim sText As String = TSqlBatch.Join(lst, iStart, lst.Count - 1)
         ' A function RETURNS TABLE (inline), RETURNS @t TABLE (multi-statement) or a value.
-        Dim sType As String = "P"
+        Dim sType As String = If(lst(iKind).IsWord("TYPE"), "TT", "P")
         Dim iReturns = lst.FindIndex(i, Function(t) t.IsWord("RETURNS"))
         If lst(iKind).IsWord("FUNCTION") AndAlso iReturns >= 0 Then
             Dim iType = NextSignificant(lst, iReturns)
