@@ -1133,7 +1133,7 @@ Public Class clsCompanyChild
             Dim lEmailType As Long = CLng(Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", ManageParameters.SearchParam_Types.NumField1, 4, ManageParameters.SearchParam_SortByTypes.SortOrder)))
 
             'Now get the email parameters from EMAIL_SEUTP   
-            Dim typEmailParams As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.Description, lEmailType)
+            Dim typEmailParams As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.Code, lEmailType)
 
             ' ID 0 means no EMAIL_SETUP entry exists for that type, so nothing is sent.
             If typEmailParams.ID = 0 Then

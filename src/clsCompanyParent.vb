@@ -260,7 +260,7 @@ End Function
             ' Val turns a missing or non-numeric parameter into 0, which then selects the
             ' EMAIL_SETUP entry keyed "0".
             Dim lEmailType As Long = Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", SearchParam_Types.NumField1, CStr(4), SearchParam_SortByTypes.SortOrder))
-            Dim typEmailSetup As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Description, CStr(lEmailType))
+            Dim typEmailSetup As ManageParameters.cls_Param = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Code, CStr(lEmailType))
             ' ID 0 means no mail setup was found; the user is told and nothing is sent.
             If typEmailSetup.ID = 0 Then
                 typConnection.chlHandler.MLMsg_Handler("MultiCompanyEmailMissingDetails", MsgBoxStyle.Exclamation)

@@ -323,7 +323,7 @@ Public Class clsIssuesEmail
             'Which Email Server Should Be Used
             lEmailingTypeID = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.NumField1, False)
             ' EMAILING_TYPE selects which EMAIL_SETUP row is used.
-            typEmailingType = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lEmailingTypeID)
+            typEmailingType = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Code, lEmailingTypeID)
 
             ' In that row, Description is the default sender, TextField1 the mail server and
             ' TextField2 the default receiver.
@@ -450,7 +450,7 @@ Public Class clsIssuesEmail
             typUser = ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID)
             lEmailingTypeID = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.NumField1, False)
             'Which Email Server Should Be Used
-            sEmailServer = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lEmailingTypeID).TextField1
+            sEmailServer = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Code, lEmailingTypeID).TextField1
 
             'Send from email address
             Dim sSender As String = typUser.Email
@@ -504,7 +504,7 @@ Public Class clsIssuesEmail
             Dim lEmailingTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.NumField1, False)
 
             'Default receiver email address
-            sEmailReceiver_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lEmailingTypeID).TextField2
+            sEmailReceiver_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Code, lEmailingTypeID).TextField2
 
             Dim sReceiver As String = typUser.Email
 
@@ -533,7 +533,7 @@ Public Class clsIssuesEmail
             Dim lEmailingTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", 2, ReturnTypes.NumField1, False)
 
             'Default sender email address
-            sEmailSender_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lEmailingTypeID).Description
+            sEmailSender_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Code, lEmailingTypeID).Description
 
             Dim sFrom As String = typUser.Email
             'Where no sender is presented, ask whether the email should be sent from a default address

@@ -450,7 +450,7 @@ Partial Public Class clsMFGJob
 
                ' The ID read from the PARAM row earlier has been replaced by the EMAILING_TYPE
                ' lookup before it is used here.
-               Dim Mail_TypConnection As cls_Param = _typConnection.prmParameters.GetParamClass("EMAIL_SETUP", CType(4, SearchParam_SortByTypes), lEmailID)
+               Dim Mail_TypConnection As cls_Param = _typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Code, lEmailID)
                sEmailType = Mail_TypConnection.Description
                sEmailDetails = Mail_TypConnection.TextField1
 

@@ -340,7 +340,7 @@ Public Class clsSendSMS_MessageMedia
 
             'do sendmail without attachement
             lngEmailSetup = Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", SearchParam_Types.NumField1, eEmailingType.SMSFailureEmail, SearchParam_SortByTypes.ID))
-            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.ID, lngEmailSetup)
+            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", SearchParam_SortByTypes.Code, lngEmailSetup)
                 sProfileName = .Description
                 sSMTP_Server = .TextField1
             End With

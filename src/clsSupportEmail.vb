@@ -270,9 +270,9 @@ Public Class clsSupportEmail
 
             ' EMAIL_SETUP is looked up by the EMAILING_TYPE code, so changing that parameter
             ' changes the server and both default addresses.
-            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.ID, ManageParameters.ReturnTypes.NumField1, False)
+            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", eEmailingType.SupportEmail, ManageParameters.ReturnTypes.NumField1, False)
 
-            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lngEmailType)
+            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.Code, lngEmailType)
                 ' Description is passed on as the default sender and TextField2 as the default
                 ' receiver, the same fields ShouldSendFromDefaultEmailAddress and
                 ' ShouldSendToDefaultEmailAddress read.
@@ -426,9 +426,9 @@ Public Class clsSupportEmail
             typUserInfo = ICS_Security.clsUser.GetUser(typConnection.chlHandler.UserID)
 
             'Default to support email address
-            lngEmailType = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.ID, ManageParameters.ReturnTypes.NumField1, False)
+            lngEmailType = clsParamVar.GetID(typConnection, "EMAILING_TYPE", eEmailingType.SupportEmail, ManageParameters.ReturnTypes.NumField1, False)
 
-            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lngEmailType)
+            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.Code, lngEmailType)
                 sMailServer = .TextField1
             End With
 
@@ -479,9 +479,9 @@ Public Class clsSupportEmail
         ShouldSendToDefaultEmailAddress = ""
         Try
             Dim sEmailAddress_Default As String = ""
-            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.ID, ManageParameters.ReturnTypes.NumField1, False)
+            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", eEmailingType.SupportEmail, ManageParameters.ReturnTypes.NumField1, False)
 
-            sEmailAddress_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lngEmailType).TextField2
+            sEmailAddress_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.Code, lngEmailType).TextField2
             Dim sUserEmailAddress As String = typUser.Email
             If typConnection.chlHandler.MLMsg_Handler(typConnection.chlHandler.GetMLMessage("frmSupport_8", New String() {sEmailAddress_Default}), MsgBoxStyle.Question + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 ShouldSendToDefaultEmailAddress = sEmailAddress_Default
@@ -500,9 +500,9 @@ Public Class clsSupportEmail
         ShouldSendFromDefaultEmailAddress = ""
         Try
             Dim sSupportMail_Default As String = ""
-            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", ManageParameters.SearchParam_SortByTypes.ID, ManageParameters.ReturnTypes.NumField1, False)
+            Dim lngEmailType As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", eEmailingType.SupportEmail, ManageParameters.ReturnTypes.NumField1, False)
 
-            sSupportMail_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lngEmailType).Description
+            sSupportMail_Default = typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.Code, lngEmailType).Description
             'Prompt user to send email from system default email address as intended sender email address is unavailable
             Dim sUserEmailAddress As String = typUser.Email
             If typConnection.chlHandler.MLMsg_Handler(typConnection.chlHandler.GetMLMessage("frmSupport_7", New String() {sSupportMail_Default}), MsgBoxStyle.Question + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then

@@ -111,7 +111,7 @@ Public Class clsTMSPOD
             Dim lEmailSetupID As Long = CLng(Val(typConnection.prmParameters.GetParamID("EMAILING_TYPE", ManageParameters.SearchParam_Types.NumField1, eEmailingType.DepotNonDeliveryAlert, ManageParameters.SearchParam_SortByTypes.ID)))
             Dim sProfileName As String = ""
             Dim sSMTPServer As String = ""
-            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.ID, lEmailSetupID)
+            With typConnection.prmParameters.GetParamClass("EMAIL_SETUP", ManageParameters.SearchParam_SortByTypes.Code, lEmailSetupID)
                 sProfileName = .Description
                 sSMTPServer = .TextField1
             End With
