@@ -6,7 +6,8 @@ Public Class clsMail
 
 
     ''' <summary>
-    ''' Loads the EMAIL_SETUP parameter with DropDownID 1 and lets each non-empty setting override
+    ''' Loads the default EMAIL_SETUP parameter (the one whose Code holds the ID of the EMAILING_TYPE
+    ''' DefaultEmailingType) and lets each non-empty setting override
     ''' what the constructor set, so it must run after those assignments. With no connection or no
     ''' parameter nothing changes. An exception is reported and keeps the settings already applied.
     ''' </summary>
@@ -16,12 +17,12 @@ Public Class clsMail
                 Exit Sub
             End If
             Dim prmSMTP As cls_Param
-            prmSMTP = clsParamVar.GetClass(typConnection, "EMAIL_SETUP", ReturnTypes.ID, 1)
+            prmSMTP = clsParamVar.GetClass(typConnection, "EMAIL_SETUP", ReturnTypes.Code, CStr(clsParamVar.GetID(typConnection, "EMAILING_TYPE", eEmailingType.DefaultEmailingType, ReturnTypes.NumField1)))
             If prmSMTP IsNot Nothing Then
                 If prmSMTP.TextField1 <> "" Then
                     MyBase.SMTPServer = prmSMTP.TextField1
                 End If
-                If prmSMTP.NumField1 > 0 Then
+                If prmSMTP.NumField2 > 0 Then
                     MyBase.Port = prmSMTP.NumField2
                 End If
                 ' Credentials need both a login and a password. EnableSSL comes from FlagField2
