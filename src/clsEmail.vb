@@ -1014,16 +1014,16 @@ Public Class clsEmail
 
 #Region "Default Email Server settings"
     ''' <summary>
-    ''' eEmailingType is looked up as a Code in EMAILING_TYPE, and that ID selects the EMAIL_SETUP
-    ''' value, which is returned as its Code.
+    ''' eEmailingType is looked up in EMAILING_TYPE (NumField1), and that row's ID selects the
+    ''' EMAIL_SETUP row that holds it as its Code; that row's server (TextField1) is returned.
     ''' </summary>
     Public Shared Function GetDefaultEmailServer(ByVal typConnection As clsConnectionVars, Optional eEmailingType As Integer = 2) As String
         GetDefaultEmailServer = ""
 
         ' This lookup sits outside the Try, so any exception from it reaches the caller unhandled.
-        Dim lEmailingTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", eEmailingType, ManageParameters.ReturnTypes.CODE, False)
+        Dim lEmailingTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", eEmailingType, ManageParameters.ReturnTypes.NumField1, False)
         Try
-            GetDefaultEmailServer = clsParamVar.GetValue(typConnection, "EMAIL_SETUP", ManageParameters.ReturnTypes.CODE, lEmailingTypeID, ManageParameters.ReturnTypes.ID, False, False)
+            GetDefaultEmailServer = clsParamVar.GetValue(typConnection, "EMAIL_SETUP", ManageParameters.ReturnTypes.CODE, CStr(lEmailingTypeID), ManageParameters.ReturnTypes.TextField1, False, False)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
 
