@@ -3,8 +3,8 @@ Imports System.Net.Mail
 
 ''' <summary>
 ''' Sends e-mail through the SMTP server it names (SMTPServer and Port, with Credentials and
-''' EnableSSL when the server asks for them). SendMail answers False on failure and keeps the
-''' reason in ErrorException.
+''' EnableSSL when the server asks for them; a server named as host:port is reached on that port).
+''' SendMail answers False on failure and keeps the reason in ErrorException.
 ''' </summary>
 Public Class clsMail
     Implements IDisposable
@@ -48,7 +48,10 @@ Public Class clsMail
                         msgMail.Attachments.Add(attFile)
                     Next
                 End If
-                Using smtpClient As New SmtpClient(SMTPServer, Port)
+                Dim sHost As String = SMTPServer, iPort As Integer = Port
+                Dim arrServer() As String = If(SMTPServer, "").Split(":"c)
+                If arrServer.Length = 2 AndAlso Integer.TryParse(arrServer(1), iPort) Then sHost = arrServer(0) Else iPort = Port
+                Using smtpClient As New SmtpClient(sHost, iPort)
                     smtpClient.EnableSsl = EnableSSL
                     If Credentials IsNot Nothing Then
                         smtpClient.UseDefaultCredentials = False
