@@ -29,7 +29,6 @@ Public Class AlertTests
             Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .Message = "Your consignment is booked"}, typConnection))
             ' A consignment booked on the vehicle (Confirmed) with a delivery leg that is not automatic.
             Dim lOnVehicleID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CONSIGNMENT', 'Consignment', 'TMS_Consignment', 'Consignment_Number', 'CN', '', 6, 1)"))
             Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .ReceiverTelephoneNo = "0400 000 001", .PhysicalStatusID = lOnVehicleID, .AutoPickup = 1, .AutoDelivery = 0}
             typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
             typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}

@@ -290,8 +290,6 @@ Public Class AreaPrintTests
     Private Shared Function SavedTransportInvoice(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
-        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN0001', 'PO77', '', '', '', '')"))
         Dim lConsignmentID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [CRM_Notes] ([DocReferenceID], [Detail]) VALUES (@ID, '**** system ****'), (@ID, 'Call before delivery')", New Hashtable From {{"@ID", lConsignmentID}}))
@@ -412,9 +410,6 @@ Public Class AreaPrintTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         ManufacturingJobsTests.ForgetCachedLists(GetType(clsBatchCardStatusVar))
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "")
-        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
         Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, FormulaTests.SeedProduct(typConnection, "SOLVENT"), 0D)
         ' Products are stored in their stock unit (the slip splits stock into storage units).
         Assert.True(dbc.ExecSQL("UPDATE [Product] SET [Storage_UOMID] = [SOH_UOMID]"))

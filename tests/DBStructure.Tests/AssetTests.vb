@@ -7,7 +7,6 @@ Public Class AssetTests
         For nType As Integer = 1 To 6
             TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         Assert.True(clsAMS_Product.InsertAMS_Product(New cls_AMS_Product With {.Code = "LAPTOP", .Description = "Laptop", .Brand = "Acme"}, typConnection))
         Dim typProduct As cls_AMS_Product = clsAMS_Product.GetAMS_Product(" WHERE [AMS_Product].[Code] = 'LAPTOP'", typConnection)
         Dim typAsset As New cls_AMS_Asset With {.ProductID = typProduct.ID, .LocationID = 3, .PurchaseDate = Today, .PurchaseCost = 1200, .Notes = "Sales team"}
@@ -35,8 +34,6 @@ Public Class AssetTests
         For nType As Integer = 1 To 6
             TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
-        TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
         Dim typParent As New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today, .PurchaseCost = 900}
         Assert.True(clsAsset.InsertAMS_Asset(typParent, typConnection))
         Dim typChild As New cls_AMS_Asset With {.ProductID = 2, .ParentID = typParent.ID, .PurchaseDate = Today, .PurchaseCost = 100}

@@ -7,11 +7,6 @@ Public Class AutoManifestTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>The AUTO_NUMBER parameters MANIFEST and MANIFEST_TEMPLATE that number manifests and their templates (table, column, digits, starting number; the prefix comes from the depot).</summary>
-    Private Shared Sub SeedManifestNumbering(ByVal typConnection As clsConnectionVars)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1), ('AUTO_NUMBER', 'MANIFEST_TEMPLATE', 'Manifest template', 'TMS_ManifestTemplate', 'ManifestNumber', '', '', 5, 1)"))
-    End Sub
-
     Private Shared Function SeedDepot(ByVal typConnection As clsConnectionVars, ByVal sCode As String) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
         Return typConnection.dbcConnector.Identity
@@ -27,7 +22,6 @@ Public Class AutoManifestTests
     Public Sub TemplateMakesTomorrowsManifestOnceADay()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
-        SeedManifestNumbering(typConnection)
         Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
         Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(lDepotID, 0)
         With typTemplate
@@ -53,7 +47,6 @@ Public Class AutoManifestTests
     Public Sub ManifestFromATemplateThatStartsTheDayAfterItsEntryKeepsThatDayForItsStartAndFinish()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
-        SeedManifestNumbering(typConnection)
         Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(SeedDepot(typConnection, "SYD"), 0)
         typTemplate.EstStartDateTime = #1/6/2026 8:00:00 AM#
         typTemplate.EstFinishDateTime = #1/6/2026 5:00:00 PM#
@@ -72,7 +65,6 @@ Public Class AutoManifestTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
-        SeedManifestNumbering(typConnection)
         Dim lEnteredID As Long = SeedParam(typConnection, "CONSIGN_OPER_STATUS", "ENTERED", CInt(eConsignOperStatus.Entered))
         Dim lPickupID As Long = SeedParam(typConnection, "TRACKING_STATUS", "PICKUP", CInt(e_TrackingStatus.Pickup))
         SeedParam(typConnection, "TRACKING_STATUS", "SCHEDULED", CInt(e_TrackingStatus.Scheduled))
@@ -115,7 +107,6 @@ Public Class AutoManifestTests
     <Fact>
     Public Sub TemplateKeepsItsVehiclesAndDeliveryRuns()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedManifestNumbering(typConnection)
         Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo], [CubicCapacity], [WeightCapacity]) VALUES ('T01', 'ABC123', 40, 8000)"))
         Dim lFleetID As Long = typConnection.dbcConnector.Identity

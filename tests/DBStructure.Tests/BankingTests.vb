@@ -61,7 +61,6 @@ Public Class BankingTests
     <Fact>
     Public Sub CancelledStatementReleasesTheDepositsAndReceiptsItReconciled()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
         Dim colParameters As New Hashtable From {{"@AccountID", typAccount.ID}}
@@ -88,7 +87,6 @@ Public Class BankingTests
     <Fact>
     Public Sub POSTakingsAreGatheredIntoNumberedDepositsByAccountDayPaymentTypeAndStore()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
         Dim lCashID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CASH", ePaymentType.Cash)
         Dim lCardID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CARD", ePaymentType.CreditCard)
         Dim lReceiptIDs As New List(Of Long)
@@ -124,7 +122,6 @@ Public Class BankingTests
     <Fact>
     Public Sub StatementKeepsTheExtraItemItRecordsAndAnExtraIsCancelledByItsStatus()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
         Dim lCancelledID As Long = AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "CANCELLED", eReconciliationExtraStatus.Cancelled)
@@ -152,7 +149,6 @@ Public Class BankingTests
     Public Sub ExtraItemsAreDistributedAgainstTheBankWithTheirTaxAndReopenedWhenTheJournalIsCancelled()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' In the order the tests above add them: clsBankRecVariables keeps the IDs for the process.
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
         Dim lEnteredID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "ENTERED").ID
@@ -200,7 +196,6 @@ Public Class BankingTests
     Public Sub StatementListsTheAccountsUnreconciledReceiptsAndPaymentsUpToItsDate()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' In the order the tests above add them: clsBankRecVariables keeps the IDs for the process.
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
         clsBankRecVariables.Initialise(typConnection)
@@ -234,7 +229,6 @@ Public Class BankingTests
     Public Sub NewStatementOpensAtTheClosingBalanceOfTheAccountsLastCommittedStatement()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' In the order the tests above add them: clsBankRecVariables keeps the IDs for the process.
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         ReceivablesTests.AddBankRecParams(typConnection)
         clsBankRecVariables.Initialise(typConnection)
         Dim lEnteredID As Long = clsParamVar.GetClass(typConnection, "BANK_RECONCILIATION_STATUS", ManageParameters.ReturnTypes.Code, "ENTERED").ID

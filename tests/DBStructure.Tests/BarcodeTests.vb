@@ -4,7 +4,6 @@ Public Class BarcodeTests
     <Fact>
     Public Sub GeneratedBarcodeNumbersFollowOnAndAreKept()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "BARCODE_NUMBER", "BarcodeNumber", "Barcode", "BC")
 
         Assert.Equal("BC0001", clsBarCodeNumber.GenerateBarcodeNumber(typConnection))
         Assert.Equal("BC0002", clsBarCodeNumber.GenerateBarcodeNumber(typConnection))

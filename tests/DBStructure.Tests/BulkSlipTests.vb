@@ -18,7 +18,6 @@ Public Class BulkSlipTests
     <Fact>
     Public Sub SalesOrderBulkSlipIsNumberedWithItsDeliveryRunsAndItsOrdersShortOfStockAreFound()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
         Dim typSlip As New cls_SalesOrderBulkSlip With {.DateCreated = New Date(2026, 8, 3), .WarehouseID = 4, .DateWanted = New Date(2026, 8, 4)}
         For Each sRun As String In {"NORTH", "EAST"}
             Dim lRunID As Long = Insert(typConnection, "INSERT INTO [DeliveryRun] ([Code], [Description], [Active]) VALUES (@Code, @Code, 1)", New Hashtable From {{"@Code", sRun}})
@@ -56,7 +55,6 @@ Public Class BulkSlipTests
     <Fact>
     Public Sub CustomerOrderBulkSlipIsCancelledFreeingItsOrdersAndItsOrdersShortOfStockAreFound()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
         ' The slip's statuses are looked up by their Value.
         Dim sStatus As String = "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('CUSTOMER_ORDER_PHYSICAL_STATUS', @Code, @Code, @Status, @Status)"
         Dim lEnteredID As Long = Insert(typConnection, sStatus, New Hashtable From {{"@Code", "ENT"}, {"@Status", CInt(eCustOrdPhysicalStatus.Entered)}})

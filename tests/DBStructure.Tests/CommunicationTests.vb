@@ -158,14 +158,13 @@ Public Class CommunicationTests
         Dim lPendingID = AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         Dim lCreatedID = AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
         Dim lDetailTypeID = AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
-        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'EMAIL_LOG_HEADER', 'E-mail log', 'EmailLogHeader', 'RunningNo', 'EL', '', 5, 1)"))
 
         Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42", 3))
         Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 43, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-43", 3))
 
         Dim tblHeaders As DataTable = db.GetDataSet("SELECT [ID], [RunningNo], [RunningTypeID], [StatusID] FROM [EmailLogHeader] ORDER BY [ID]").Tables(0)
         Dim tblLines As DataTable = db.GetDataSet("SELECT [HeaderID], [RefID], [RefNo], [TypeID], [StatusID], [NumField1] FROM [EmailLogLines] ORDER BY [ID]").Tables(0)
-        Assert.Equal({"EL00001", "EL00002"}, tblHeaders.Rows.Cast(Of DataRow).Select(Function(r) r("RunningNo").ToString).ToArray)
+        Assert.Equal({"EL0001", "EL0002"}, tblHeaders.Rows.Cast(Of DataRow).Select(Function(r) r("RunningNo").ToString).ToArray)
         Assert.Equal(lRunTypeID, CLng(tblHeaders.Rows(0)("RunningTypeID")))
         Assert.Equal(lPendingID, CLng(tblHeaders.Rows(0)("StatusID")))
         Assert.Equal(2, tblLines.Rows.Count)

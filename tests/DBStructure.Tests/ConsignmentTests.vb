@@ -51,7 +51,6 @@ Public Class ConsignmentTests
     <Fact>
     Public Sub ConsignmentInvoicePrintsToPdf()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         SeedInvoiceLayout(typConnection)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
@@ -73,7 +72,6 @@ Public Class ConsignmentTests
     <Fact>
     Public Sub CreditIsNumberedAndReadBackWithItsLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT_CREDIT", "TMS_CNCredit", "ConsignCreditNo", "CC")
         Dim typCharge As New cls_ExtraCharge With {.Code = "FREIGHT", .Description = "Freight", .GLAccountID = 41}
         Assert.True(clsExtraCharge.InsertExtraCharge(typCharge, typConnection))
         Dim lConsignmentID As Long = SeedConsignment(typConnection, "CN000001")
@@ -96,7 +94,6 @@ Public Class ConsignmentTests
     <Fact>
     Public Sub PickupRequestIsNumberedSavedWithItsLinesAndMovesStatus()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "CN_PICKUP_REQUEST", "TMS_CNPickupRequest", "Consignment_Number", "PR")
         ' CN_PICKUP_REQ_STATUS rows carry the status's number in NumField1 (the enum names none of them).
         Dim eBooked As ePickupRequestStatus = CType(1, ePickupRequestStatus)
         Dim lBookedID As Long = TestDatabase.AddParam(typConnection, "CN_PICKUP_REQ_STATUS", "BOOKED", eBooked)
@@ -252,13 +249,12 @@ Public Class ConsignmentTests
         ' New lines start Unknown (result 0); once e-mailed they read DetailsSentByEmail (10).
         TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "UNKNOWN", CInt(clsPreDeliveryConfirmation.enumResult.Unknown))
         Dim lEmailedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "EMAILED", CInt(clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail))
-        ' The e-mail queue's statuses, run types and numbering, and a template for pre-delivery confirmations.
+        ' The e-mail queue's statuses and run types, and a template for pre-delivery confirmations.
         TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         Dim lCreatedID As Long = TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
         Assert.True(dbc.ExecSQL("UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @ID", New Hashtable From {{"@ID", lCreatedID}}))
         TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "PREDELIVERY", EnumEmailLogRunType.PreDeliveryConfirmation)
         TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "PREDELIVERY", EnumEmailLogDetailRunType.PreDeliveryConfirmation)
-        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', @Code, 'Pre-delivery confirmation', @Enum)",
                                 New Hashtable From {{"@Code", "PREDELIVERY_CONFIRM"}, {"@Enum", CInt(EnumEmailAndExportType.PreDeliveryConfirmation)}}))
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(New cls_EmailDocumentTemplate With {.TemplateName = "Pre-delivery", .TemplateForID = dbc.Identity, .Sender = "dispatch@example.test", .Subject = "Please confirm", .Active = 1, .Filename = "", .DefaultPath = ""}, typConnection))
@@ -341,7 +337,6 @@ Public Class ConsignmentTests
     Public Sub TemplateMakesTheDaysConsignmentWithItsLines()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CONSIGNMENT', 'Consignment', 'TMS_Consignment', 'Consignment_Number', 'CN', '', 6, 1)"))
         ' A template saved as its screen saves it: the header, then its lines for the new template (@ConsignmentID).
         Dim typTemplate As New cls_TMS_ConsignmentTemplate With {.Code = "WEEKLY", .Description = "Weekly delivery", .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .Instructions = "Leave at dock 3"}
         Assert.True(dbc.ExecSQL(clsConsignmentTemplate.GetSQL_Insert_TMS_Consignment(typTemplate, typConnection)))

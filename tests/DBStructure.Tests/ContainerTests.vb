@@ -55,7 +55,6 @@ Public Class ContainerTests
     <Fact>
     Public Sub DetailedInvoiceOfAContainerConsignmentIsLaidOut()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         ' The detailed layout's sections (TextField4 the section, NumField1 its height). Its consignment heading is filled with what
         ' carried the consignment (dbo.GetCNContainerOrFleetInfo) and then left off the detailed layout.
         Dim colSections As New Dictionary(Of String, String) From {

@@ -16,7 +16,6 @@ Public Class CostUpdateTests
     <Fact>
     Public Sub ProposedCostUpdateIsNumberedAndCanBeCancelled()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "PRE_MFGCOST_UPDATE", "MFG_CostUpdate", "FolioNo", "F")
         Dim lProductID As Long
         Dim typProposal As cls_MFG_CostUpdate = NewCostUpdate(typConnection, lProductID)
 
@@ -37,7 +36,6 @@ Public Class CostUpdateTests
     <Fact>
     Public Sub CommittedCostUpdateSetsTheProductCost()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "MFG_COST_UPDATE", "MFG_CostUpdate", "UpdateNo", "U")
         Dim lProductID As Long
         Dim typUpdate As cls_MFG_CostUpdate = NewCostUpdate(typConnection, lProductID)
 
@@ -78,7 +76,6 @@ Public Class CostUpdateTests
     <Fact>
     Public Sub ProductMadeByABillOfMaterialsIsCostedFromItsComponentsAndRouting()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "MFG_COST_UPDATE", "MFG_CostUpdate", "UpdateNo", "U")
         SeedTheoreticalDefault(typConnection)
         Dim lTable As Long = SeedCostedProduct(typConnection, "TABLE", 0)
         Dim lLeg As Long = SeedCostedProduct(typConnection, "LEG", 2)
@@ -109,7 +106,6 @@ Public Class CostUpdateTests
     <Fact>
     Public Sub ProductMadeByAFormulaIsCostedFromItsLinesPerBaseQuantity()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "MFG_COST_UPDATE", "MFG_CostUpdate", "UpdateNo", "U")
         ' No default method is set up: the theoretical costs are used.
         Dim lPaint As Long = SeedCostedProduct(typConnection, "PAINT", 0)
         Dim lResin As Long = SeedCostedProduct(typConnection, "RESIN", 2)

@@ -1,11 +1,6 @@
 ''' <summary>Customer orders (the warehouse's sales orders): saving an order with its lines and its stock commitment, its extra charges and packages, its shipment details, the exceptions its import left, and its despatch docket saved as a PDF, on the stand-in database.</summary>
 Public Class CustomerOrderTests
 
-    ''' <summary>The AUTO_NUMBER parameter CUSTOMER_ORDER that numbers customer orders: table, column, prefix, digits and starting number.</summary>
-    Friend Shared Sub AddOrderNumbering(ByVal typConnection As clsConnectionVars)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CUSTOMER_ORDER', 'Customer Order', 'CustomerOrder', 'OrderNo', 'CO', '', 6, 1)"))
-    End Sub
-
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an order's address calls no geocoder.</summary>
     Friend Shared Function ConnectWithoutGeocoding() As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -45,7 +40,6 @@ Public Class CustomerOrderTests
     <Fact>
     Public Sub SavedCustomerOrderIsNumberedAndCommitsItsStock()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddOrderNumbering(typConnection)
         Dim lStockID As Long = AddStockRow(typConnection)
         Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
 
@@ -65,7 +59,6 @@ Public Class CustomerOrderTests
     <Fact>
     Public Sub UpdatedCustomerOrderMovesItsCommitmentToTheNewQuantity()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddOrderNumbering(typConnection)
         Dim lStockID As Long = AddStockRow(typConnection)
         Dim lEnteredID As Long = AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim lConfirmedID As Long = AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Confirmed)
@@ -88,7 +81,6 @@ Public Class CustomerOrderTests
     <Fact>
     Public Sub DeletedLineIsRemovedAndReleasesItsCommitment()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddOrderNumbering(typConnection)
         Dim lStockID As Long = AddStockRow(typConnection)
         Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
@@ -105,7 +97,6 @@ Public Class CustomerOrderTests
     <Fact>
     Public Sub OrderSavedWithTheCarrierTabKeepsItsShipmentDetails()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddOrderNumbering(typConnection)
         AddStockRow(typConnection)
         ' The carrier tab is on: the order's packages for the carrier are saved with it.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'SHOW_CARRIER_TAB', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
@@ -152,7 +143,6 @@ Public Class CustomerOrderTests
     <Fact>
     Public Sub ExtraChargeIsSavedOnTheOrderAndReadBackWithItsCode()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddOrderNumbering(typConnection)
         AddStockRow(typConnection)
         Dim lServiceID As Long = TestDatabase.AddParam(typConnection, "SERVICE_CODE", "PALLET", 0)
         Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
@@ -173,7 +163,6 @@ Public Class CustomerOrderTests
     <Fact>
     Public Sub PackagedStockGoesWithTheOrderAndIsReservedForIt()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddOrderNumbering(typConnection)
         AddStockRow(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [WarehouseID]) VALUES ('PAL0001', 4)"))
         Dim lPackageID As Long = typConnection.dbcConnector.Identity
@@ -190,7 +179,6 @@ Public Class CustomerOrderTests
     <Fact>
     Public Sub DespatchDocketIsSavedAsAPdf()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddOrderNumbering(typConnection)
         AddStockRow(typConnection)
         Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))

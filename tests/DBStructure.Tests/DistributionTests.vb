@@ -15,7 +15,6 @@ Public Class DistributionTests
         AddParam(typConnection, "JOURNAL_TYPE", "DIST", 8)
         AddParam(typConnection, "JOURNAL_TYPE", "CJNL", 13)
         AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
-        AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
         Return lPeriodID
     End Function
 
@@ -24,7 +23,6 @@ Public Class DistributionTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
         Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
@@ -69,7 +67,6 @@ Public Class DistributionTests
             AddParam(typConnection, "JOURNAL_TYPE", "GEN", 1)
             AddParam(typConnection, "JOURNAL_TYPE", "REVAL", 12)
             Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
-            AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
             Dim lManualID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
             ' Sales 100.00 and GST 10.00 against trade debtors (GL account 12, the client's) 110.00.
             Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = Today, .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110,
@@ -106,7 +103,6 @@ Public Class DistributionTests
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
         AddParam(typConnection, "JOURNAL_TYPE", "DJNL", 6)
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", eDocumentReferenceType.Debtor_Journal)
-        AddAutoNumber(typConnection, "DEBTOR_JOURNAL", "FMS_DebtorJournal", "JournalNo", "DJ")
         Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
         Dim lDebtorsID As Long = LedgerTests.AddGLAccount(typConnection, "1200")
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
@@ -134,7 +130,6 @@ Public Class DistributionTests
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
         AddParam(typConnection, "JOURNAL_TYPE", "CJNLD", 9)
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CJNL", eDocumentReferenceType.Creditor_Journal)
-        AddAutoNumber(typConnection, "CREDITOR_JOURNAL", "FMS_CreditorJournal", "JournalNo", "CJ")
         Dim lStockID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
         Dim lCreditorsID As Long = LedgerTests.AddGLAccount(typConnection, "2100")
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
@@ -161,8 +156,6 @@ Public Class DistributionTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
-            AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
             Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
@@ -203,8 +196,6 @@ Public Class DistributionTests
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
             ' The parameters in the order the receivables tests add them: clsCashReceipt keeps their IDs for the process.
-            AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-            AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
             Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
             Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
             AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)

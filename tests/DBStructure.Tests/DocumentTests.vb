@@ -6,7 +6,6 @@ Public Class DocumentTests
     <Fact>
     Public Sub DocumentationIsNumberedSavedAndReadBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "DOCUMENTATION", "Documentation", "DocumentationNo", "DOC")
         Dim typDoc As New cls_Documentation With {.Name = "Month end", .Notes = "Closing the ledgers", .Documentation = "monthend.rtf",
                                                  .ModuleID = 3, .VersionStart = 1.5, .EnteredByID = 7, .EnteredDate = #2026-02-01#, .LastUpdatedDate = #2026-02-01#}
 

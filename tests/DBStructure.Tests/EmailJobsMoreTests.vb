@@ -6,7 +6,6 @@ Public Class EmailJobsMoreTests
 
     ''' <summary>A consignment for the debtor (and its sender or receiver), saved and numbered through the class's own call; returns it.</summary>
     Private Shared Function AddConsignment(typConnection As clsConnectionVars, lDebtorID As Long, Optional lSenderID As Long = 0, Optional lReceiverID As Long = 0) As cls_TMS_Consignment
-        TransportTests.SeedConsignmentNumbering(typConnection)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .SenderID = lSenderID, .ReceiverID = lReceiverID, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders"}
         typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
         typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}
@@ -132,7 +131,6 @@ Public Class EmailJobsMoreTests
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ManifestConsignmentNonScannedAlert, EnumEmailLogDetailRunType.ManifestConsignmentNonScannedAlert)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ManifestNonScannedConsignmentAlert, "MAILMERGE_MANIFEST_NON_SCANNED", "Not scanned on <<MANIFESTNO>>", "")
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1)"))
         Dim lDepotID As Long = AddDepot(typConnection, "night-shift@depot.test")
         Dim typManifest As New cls_TMS_Manifest With {.FromDepotID = lDepotID, .ToDepotID = lDepotID, .FromLocationType = e_LocationType.Depot, .ToLocationType = e_LocationType.Depot}
         clsTMS_Manifest.PopulateFromDepot(typManifest, typConnection)

@@ -11,7 +11,7 @@ Public Class EmailJobsTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>The statuses and numbering of the queue, the run types of one document, and the EMAIL_TEMPLATE folder.</summary>
+    ''' <summary>The statuses of the queue, the run types of one document, and the EMAIL_TEMPLATE folder.</summary>
     Friend Shared Function PrepareQueue(typConnection As clsConnectionVars, eRunType As EnumEmailLogRunType, eDetailRunType As EnumEmailLogDetailRunType) As String
         AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         For Each eStatus In {EnumEmailLogDetailStatus.Created, EnumEmailLogDetailStatus.Pending, EnumEmailLogDetailStatus.CreateEmailFailed}
@@ -19,7 +19,6 @@ Public Class EmailJobsTests
         Next
         AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", eRunType.ToString.ToUpper, eRunType)
         AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", eDetailRunType.ToString.ToUpper, eDetailRunType)
-        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "EmailJobsTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
         Dim lTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
@@ -178,7 +177,6 @@ Public Class EmailJobsTests
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
         AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
-        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
         AddEnumParam(typConnection, "SUPPORT_STATUS", "OPEN", 0)
         clsSupport_StatusVariables.LoadData(typConnection)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test')"))
@@ -205,7 +203,6 @@ Public Class EmailJobsTests
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
         AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
-        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
         AddEnumParam(typConnection, "SUPPORT_STATUS", "Open", 0)
         clsSupport_StatusVariables.LoadData(typConnection)
         Dim lCodeID As Long = AddEnumParam(typConnection, "SUPPORT_TASK_CODE", "ONSITE", 0)

@@ -12,13 +12,12 @@ Public Class EmailQueueTests
         Return lID
     End Function
 
-    ''' <summary>The statuses and numbering of the queue, and the EMAIL_TEMPLATE folder holding the template file of the given template ID.</summary>
+    ''' <summary>The statuses of the queue, and the EMAIL_TEMPLATE folder holding the template file of the given template ID.</summary>
     Private Shared Function PrepareQueue(typConnection As clsConnectionVars) As String
         AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         For Each eStatus In {EnumEmailLogDetailStatus.Created, EnumEmailLogDetailStatus.Pending, EnumEmailLogDetailStatus.CreateEmailFailed}
             AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", eStatus.ToString.ToUpper, eStatus)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "EmailQueueTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
         Dim lTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
@@ -34,7 +33,6 @@ Public Class EmailQueueTests
         AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "CRM_NOTES", EnumEmailLogRunType.CRM_Notes)
         AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "CRM_NOTES", EnumEmailLogDetailRunType.CRM_Notes)
         Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CRM_NOTES", EnumEmailAndExportType.CRM_Notes, "MAILMERGE_CRM_NOTES")
-        TestDatabase.AddAutoNumber(typConnection, "CRM_NOTES", "CRM_Notes", "TxnNo", "CN")
         Dim lNoteTypeID As Long = AddEnumParam(typConnection, "CRM_NOTES_TYPE", "GENERAL", 0)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
         Dim typNote As New cls_CRM_Notes With {.TxnDate = #2026-06-17#, .Detail = "Call about the renewal", .NotesTypeID = lNoteTypeID,

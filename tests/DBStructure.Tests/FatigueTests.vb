@@ -2,15 +2,14 @@
 Public Class FatigueTests
 
     ''' <summary>
-    ''' The TRIP_PLAN_STATUS rows (NumField1 the status), the AUTO_NUMBER that numbers trip plans, a
-    ''' time zone ten hours ahead of UTC and a driver; returns the time zone's ID. The statuses are
+    ''' The TRIP_PLAN_STATUS rows (NumField1 the status), a time zone ten hours ahead of UTC and a
+    ''' driver; returns the time zone's ID. The statuses are
     ''' seeded first, so their IDs are the same in every test (clsTripPlanStatusVar keeps them).
     ''' </summary>
     Friend Shared Function SeedTripPlanning(ByVal typConnection As clsConnectionVars, ByRef lDriverID As Long) As Long
         For Each eStatus As eTripPlanStatus In {eTripPlanStatus.Cancelled, eTripPlanStatus.Proposed, eTripPlanStatus.InTransit, eTripPlanStatus.Completed, eTripPlanStatus.Finalised}
             TestDatabase.AddParam(typConnection, "TRIP_PLAN_STATUS", eStatus.ToString.ToUpper, eStatus)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "TRIP_PLAN", "TMS_TripPlan", "TripPlanNo", "TP")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TimeZone] ([Code], [Description], [TimeZoneID], [Offset], [DSTUsedFlag]) VALUES ('QLD', 'Brisbane', 'E. Australia Standard Time', 10, 0)"))
         Dim lTimeZoneID As Long = typConnection.dbcConnector.Identity
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Driver] ([EmployeeNo], [Name]) VALUES ('E042', 'Sam Jones')"))
@@ -99,7 +98,6 @@ Public Class FatigueTests
         Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
         TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
         ' Standard hours: in any 24 hours at most 12 of work, and 7 of rest in one unbroken block.
-        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         Dim typRule As New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}
         Assert.True(clsFatigueRule.InsertTMS_FatigueRule(typRule, typConnection), typConnection.chlHandler.GetMessageHistory())
         Dim lRuleID As Long = clsFatigueRule.GetTMS_FatigueRule(" WHERE [RuleNo] = 'R0001'", typConnection).ID

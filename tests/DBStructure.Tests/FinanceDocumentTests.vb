@@ -4,8 +4,6 @@ Public Class FinanceDocumentTests
     <Fact>
     Public Sub InvoiceFinanceBatchIsSavedWithItsLinesAndCommittedWithANumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "PRE_INVOICE_FINANCE", "FMS_InvoiceFinance", "FolioNo", "IFF")
-        AddAutoNumber(typConnection, "INVOICE_FINANCE", "FMS_InvoiceFinance", "Number", "IF")
         Dim typBatch As New cls_FMS_InvoiceFinanceHeader With {.StatusID = 1, .CreatedBy = 3}
         Dim lstLines As New List(Of cls_FMS_InvoiceFinanceLine) From {New cls_FMS_InvoiceFinanceLine With {.InvoiceHeaderID = 41, .ReleaseNo = "RL-1", .FloorPlanID = 2, .PaymentDate = #4/1/2026#},
                                                                      New cls_FMS_InvoiceFinanceLine With {.InvoiceHeaderID = 42, .ReleaseNo = "RL-2", .FloorPlanID = 2, .PaymentDate = #4/2/2026#}}
@@ -33,8 +31,6 @@ Public Class FinanceDocumentTests
     <Fact>
     Public Sub DraftBulkPaymentTakesAFolioNumberAndIsRolledBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "PRE_CREDITOR_PAYMENT_BULK", "FMS_CreditorPayment_Bulk", "FolioNo", "BF")
-        AddAutoNumber(typConnection, "CREDITOR_PAYMENT_BULK", "FMS_CreditorPayment_Bulk", "PaymentNo", "BP")
         Dim typBulk As New cls_FMS_CreditorPayment_Bulk With {.PaymentDate = #3/25/2026#, .PaymentsDueUptoDate = #3/31/2026#, .PaymentReference = "March run", .TotalAmount = 350, .Cheque_Auto_AccountID = 5, .CreatedBy = 3}
 
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPayment_Bulk.GetSQL_InsertCreditorPayment_Bulk(typBulk, False, typConnection)))
@@ -53,7 +49,6 @@ Public Class FinanceDocumentTests
     <Fact>
     Public Sub PurchaseOrdersASupplierInvoicePaysAreLinkedAndReleased()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
         Dim typInvoice As New cls_FMS_CreditorInvoice With {.CreditorID = typConnection.dbcConnector.Identity(), .InvoiceRef = "SUP-9", .InvoiceDate = #3/5/2026#, .DueDate = #4/4/2026#, .GrossAmount = 300, .NettAmount = 300, .ExchangeRate = 1, ._AutoInvoiceNo = True}
         typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .Description = "Stock", .Amount = 300}}
@@ -121,8 +116,6 @@ Public Class FinanceDocumentTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
-            AddAutoNumber(typConnection, "EXPORT_INVBATCHNO", "FMS_CreditorInvoiceExportHeader", "Export_Number", "EX")
             For Each kvp In New Dictionary(Of String, String) From {{"Desc_Invoice", "Supplier invoice"}, {"Doc_Type_Invoice", "1"}, {"DIST_REFERENCE_INVOICE", "Freight in"}}
                 Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('CREDITOR_INVOICE_EXPORT', @Code, @Code, @Text)", New Hashtable From {{"@Code", kvp.Key}, {"@Text", kvp.Value}}))
             Next

@@ -8,8 +8,6 @@ Public Class FinanceFinalJobsTests
         IO.Directory.CreateDirectory(sFolder)
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
-            AddAutoNumber(typConnection, "EXPORT_INVBATCHNO", "FMS_CreditorInvoiceExportHeader", "Export_Number", "EX")
             For Each kvp In New Dictionary(Of String, String) From {{"Desc_Invoice", "Supplier invoice"}, {"Doc_Type_Invoice", "1"}, {"DIST_REFERENCE_INVOICE", "Freight in"},
                                                                     {"PREFIX_LINEHAUL", "LH"}, {"SUFFIX_LINEHAUL", "_A"}, {"PREFIX_LOCALSUB", "LS"}, {"SUFFIX_LOCALSUB", "_B"}, {"DEFAULT_EXPORT_PATH", sFolder}}
                 Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('CREDITOR_INVOICE_EXPORT', @Code, @Code, @Text)", New Hashtable From {{"@Code", kvp.Key}, {"@Text", kvp.Value}}))

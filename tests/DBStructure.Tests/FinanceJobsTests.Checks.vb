@@ -128,8 +128,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub PreviewedJournalIsCreatedUnderTheNextNumberThenPostedWithItsReverseAndAnEmptyOneRemoved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
-        AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
         Dim lApprovedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "APPROVED", eJournalReviewProcessStatus.Approved)
         Dim lPostedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
         Dim lImportedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "IMPORTED", eJournalReviewProcessStatus.Imported)

@@ -4,7 +4,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub CreditorsOpenDocumentsAreOfferedForPaymentWithWhatThePaymentAlreadyAllocates()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
         Dim lCreditorID As Long
         Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lCreditorID)
@@ -39,11 +38,9 @@ Partial Public Class FinanceJobsTests
     Public Sub BankStatementIsFoundByItsAccountItsStatusChangedFromTheExpectedOneAndTheNextStatementNumberGiven()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The reconciliation variables are loaded once a process: the parameters come in the order the other statement tests add them.
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         ReceivablesTests.AddBankRecParams(typConnection)
         Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
         clsBankRecVariables.Initialise(typConnection)
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION_STATEMENTNO", "FMS_BankReconciliation", "StatementNo", "ST")
         Dim lBalancedID As Long = AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "BALANCED", eBankReconciliationStatus.Balanced)
         Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST0001", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1000, .BankAccountID = typAccount.ID}
         typStatement.Details = {}
@@ -100,7 +97,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub ManualBASEntryIsSavedChangedAndFound()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "MANUAL_BAS", "FMS_BAS_ManualEntry", "BASNo", "MB")
         Assert.True(clsManualBAS.InsertFMS_BAS_ManualEntry(New cls_FMS_BAS_ManualEntry With {.BASPeriodID = 2, .DocNo = "R-17", .DocDate = #2/14/2026#, .RefName = "Cash sale", .GrossAmount = 110, .NetAmount = 100, .GSTAmount = 10}, typConnection))
         Dim typEntry As cls_FMS_BAS_ManualEntry = clsManualBAS.GetFMS_BAS_ManualEntry(" WHERE [BASNo] = 'MB0001'", typConnection)
 
@@ -171,7 +167,6 @@ Partial Public Class FinanceJobsTests
     Public Sub BankStatementHeaderIsSavedChangedAndTheAccountsLatestStatementFound()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The reconciliation variables are loaded once a process: the parameters come in the order the other statement tests add them.
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         ReceivablesTests.AddBankRecParams(typConnection)
         Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
         clsBankRecVariables.Initialise(typConnection)

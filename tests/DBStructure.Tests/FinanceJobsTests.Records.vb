@@ -154,7 +154,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub WithholdingTaxFormIsNumberedWhenCommittedRenumberedByHandAndReversedWithItsPayment()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "WITHHOLDINGTAXFORM", "FMS_WithholdingTaxForm", "WTFormNumber", "WT")
         Assert.True(clsWithholdingTaxForm.InsertFMS_WithholdingTaxForm(New cls_FMS_WithholdingTaxForm With {.RefType = eWTReferenceType.Creditor_Payment, .RefID = 41, .TaxID = "0105551234567", .CompBranch = "00000"}, typConnection))
         Dim typForm As cls_FMS_WithholdingTaxForm = clsWithholdingTaxForm.GetFMS_WithholdingTaxForm(eWTReferenceType.Creditor_Payment, 41, typConnection)
         Assert.Equal("", typForm.WTFormNumber)
@@ -219,7 +218,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub EnteredDebtorJournalIsChangedWithItsDistributionReplaced()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "DEBTOR_JOURNAL", "FMS_DebtorJournal", "JournalNo", "DJ")
         Dim lDebtorID As Long = AddPaymentHeader(typConnection, "Debtor", "[DebtorNo], [DebtorName]", "'D001', 'Acme Stores'")
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
         Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
@@ -244,7 +242,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub EnteredCreditorJournalIsChangedWithItsDistributionReplaced()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_JOURNAL", "FMS_CreditorJournal", "JournalNo", "CJ")
         Dim lCreditorID As Long = AddPaymentHeader(typConnection, "Creditor", "[Code], [Name]", "'C001', 'Bolt Supplies'")
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
         Dim lFreightID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
@@ -316,7 +313,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub BankDepositIsChangedAndReadBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
         Dim typDeposit As New cls_FMS_BankDeposit With {.BankAccountID = 5, .UserID = 1, .ReceiptDate = #3/21/2026#, ._CashReceiptIDs = New Long() {}}
         Assert.True(clsBankDeposit.InsertFMS_BankDeposit(typDeposit, typConnection))
 

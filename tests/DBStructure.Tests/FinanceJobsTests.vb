@@ -108,7 +108,6 @@ Partial Public Class FinanceJobsTests
     Public Sub DistributedPromptPaymentIsCancelledByAReversingPaymentWithContraLines()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         ' The parameters in the order PromptPaymentTests adds them: the payment statuses are kept for the process.
-        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
         Dim lCorrectedID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
@@ -144,7 +143,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub PurchaseCreditIsInvoicedToItsCustomerWithItsLinesAndBatches()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", eInvoiceRecordType.Invoice)
         Dim lInvoicedID As Long = clsParamVar.GetClass(typConnection, "PURCHASE_CREDIT_FIN_STATUS", ManageParameters.ReturnTypes.Code, "INV").ID
         Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "PCR").ID
@@ -186,10 +184,8 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub SalesOrderIsInvoicedUnderThePreviouslyReservedProFormaNumber()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", eInvoiceRecordType.Invoice)
         Dim lInvoicedID As Long = AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "INVOICED", eSalesOrdFinancialStatus.Invoiced)
-        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
         AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Entered", eSalesOrdPhysicalStatus.Entered)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         ' Five cartons (of 12) of product WIDGET at 2.50 for customer 12, from warehouse 4's stock.
@@ -291,7 +287,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub InvoiceLineIsFoundByItsIDAndByItsInvoicesNumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/12/2026#, .SubTotal = 100, .TotalTax = 10, .TotalAmount = 110, .ExchangeRate = 1}
         typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 110, .LineID = 1, .Notes = "Storage"}}
         typInvoice.InvoiceDistributions = {}
@@ -315,7 +310,6 @@ Partial Public Class FinanceJobsTests
     Public Sub PromptPaymentLinesAreGivenForItsChequeAsPaidDocuments()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         ' The parameters in the order PromptPaymentTests adds them: the payment statuses are kept for the process.
-        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
         AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)

@@ -124,9 +124,6 @@ Public Class FinanceLastJobsTests
         Dim typBASYear As cls_FMS_BAS_Year = Nothing
         Dim lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.InvoiceToUpdate(typConnection, typBASYear, lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID)
-        ' The receipts' number series is added after the invoice's was read, so the process's list is read again, as a setup screen does.
-        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
-        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
         Dim lUnallocatedCashID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNCASH", eDocumentReferenceType.UnAllocatedCash)
         Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
         ' A deposit of 50.00 received against the pro-forma, still unallocated in the debtor's ledger.
@@ -158,8 +155,6 @@ Public Class FinanceLastJobsTests
     Public Sub CommittedReceiptWithWithholdingTaxEntersItInTheThaiTaxDetail()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The parameters in the order ReceivablesTests adds them: clsCashReceipt keeps their IDs for the process.
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
         AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
@@ -197,7 +192,6 @@ Public Class FinanceLastJobsTests
     Public Sub CancelledPromptPaymentMarksItsTaxDetailCancelled()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         ' The parameters in the order PromptPaymentTests adds them: the payment and cheque statuses and clsThaiTax_Detail's document types are kept for the process.
-        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", lGSTID, enumParameterStatus.psACTIVE)
         Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
@@ -236,8 +230,6 @@ Public Class FinanceLastJobsTests
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
             ' The parameters in the order DistributionTests adds them: clsCreditorPayment keeps their IDs for the process.
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
-            AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
             Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
@@ -246,9 +238,6 @@ Public Class FinanceLastJobsTests
             AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
             Dim lCreditorID As Long
             Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
-            ' The form's number series is added after the invoice's was read, so the process's list is read again, as a setup screen does.
-            AddAutoNumber(typConnection, "WITHHOLDINGTAXFORM", "FMS_WithholdingTaxForm", "WTFormNumber", "WT")
-            clsParamVar.Reset(typConnection, "AUTO_NUMBER")
             Dim lTaxID As Long = AddParam(typConnection, "WITHHOLDING_TAX", "WHT3", 3)
             Dim lIndividualID As Long = AddParam(typConnection, "CREDITOR_TYPE", "PERSON", 1, 1)
             Dim lPNDID As Long = AddParam(typConnection, "WTAX_PNDTYPE", "PND3", ePNDType.None)

@@ -10,7 +10,6 @@ Public Class FinanceLaterJobsTests
     Public Sub EditedPromptPaymentChangesItsLineAndChequeAndRewritesItsTaxDetail()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         ' The parameters in the order PromptPaymentTests adds them: the payment and cheque statuses are kept for the process.
-        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", lGSTID, enumParameterStatus.psACTIVE)
         Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
@@ -134,7 +133,6 @@ Public Class FinanceLaterJobsTests
 
     ''' <summary>The bank reconciliation parameters and a bank account, in the order BankingTests adds them (clsBankRecVariables keeps the IDs for the process).</summary>
     Private Shared Function BankRecSetUp(ByVal typConnection As clsConnectionVars, ByRef typAccount As cls_FMS_BankAccount) As Dictionary(Of eDocumentReferenceType, Long)
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         typAccount = BankingTests.AddBankAccount(typConnection, "OPS")
         clsBankRecVariables.Initialise(typConnection)
@@ -291,7 +289,6 @@ Public Class FinanceLaterJobsTests
     <Fact>
     Public Sub CarriersInvoiceIsSavedWithItsManifestsContainersAndListsThemWithTheManifest()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Dim lCreditorID As Long = AddRow(typConnection, "Creditor", "[Code], [Name]", "C010", "Harbour Haulage")
         Dim lManifestID As Long = AddRow(typConnection, "TMS_Manifest", "[ManifestNumber], [CarrierInvoiceRef], [CarrierCost]", "M0042", "HH-881", 450)
         Dim typInvoice As New cls_FMS_CreditorInvoice With {.CreditorID = lCreditorID, .InvoiceRef = "HH-881", .InvoiceDate = #3/5/2026#, .DueDate = #4/4/2026#, .GrossAmount = 450, .NettAmount = 450, .ExchangeRate = 1, ._AutoInvoiceNo = True}
@@ -420,8 +417,6 @@ Public Class FinanceLaterJobsTests
     <Fact>
     Public Sub DraftSupplierPaymentIsCommittedUnderTheNextPaymentNumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
-        AddAutoNumber(typConnection, "PRE_CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "FolioNo", "PF")
         Dim lCreditorID As Long = AddRow(typConnection, "Creditor", "[Code], [Name]", "C001", "Bolt Supplies")
         Dim typDraft As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/12/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .BatchReferenceNo = ""}
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPaymentsHeader.GetSQL_Insert_FMS_CreditorPaymentsHeader(typDraft, True, False, typConnection)))
@@ -431,7 +426,7 @@ Public Class FinanceLaterJobsTests
 
         Assert.True(clsCreditorPaymentsHeader.Update_FMS_CreditorPaymentsHeader(typPayment, True, typConnection))
         Dim typSaved As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
-        Assert.Equal("PF0001", typSaved.FolioNo)
+        Assert.Equal("F0001", typSaved.FolioNo)
         Assert.Equal("EFT 12", typSaved.PaymentReference)
         Assert.Equal("", typSaved.PaymentNo)
         Assert.True(clsCreditorPaymentsHeader.Update_FMS_CreditorPaymentsHeader(typSaved, False, typConnection))
@@ -527,7 +522,6 @@ Public Class FinanceLaterJobsTests
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
             ' The parameters in the order PayablesTests adds them.
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim lYearID As Long
             Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)

@@ -54,7 +54,6 @@ Public Class FinanceRoundSixTests
     Public Sub StatementHasADistributedExtraOnlyWhileItsExtraIsDistributed()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' In the order BankingTests adds them: clsBankRecVariables keeps the IDs for the process.
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
         Dim lEnteredID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "ENTERED").ID
@@ -82,7 +81,6 @@ Public Class FinanceRoundSixTests
     Public Sub StatementsExtraEntersItsVATAndItsVATFreePartInTheThaiTaxDetailWithTheThaiGSTModule()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' In the order BankingTests adds them: clsBankRecVariables and clsBankReconciliation keep the IDs for the process.
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
         Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
@@ -184,8 +182,6 @@ Public Class FinanceRoundSixTests
     <Fact>
     Public Sub CommittedReceiptPostsItsDiscountAdjustmentAndUnallocatedAmountsToTheDebtorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
         Dim lReceiptTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
@@ -312,8 +308,6 @@ Public Class FinanceRoundSixTests
     <Fact>
     Public Sub CommittedSupplierPaymentPostsItsAdjustmentAndUnallocatedAmountsToTheCreditorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
-        AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
         Dim lPaymentTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
@@ -370,7 +364,6 @@ Public Class FinanceRoundSixTests
     <Fact>
     Public Sub PaymentsLinesAreReadWithTheInvoiceEachPaysAndItsFirstPosting()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
         Dim lCreditorID As Long
         Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lCreditorID)
@@ -521,7 +514,6 @@ Public Class FinanceRoundSixTests
     <Fact>
     Public Sub InvoiceEmailTakesTheAttachmentsItsDebtorAsksForAndTheDebtorsLogo()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         ' The debtor wants the consignment list with its invoices, not the summary, and has a 3 x 2 logo.
         Dim bytLogo() As Byte
         Using bmpLogo As New System.Drawing.Bitmap(3, 2), stmLogo As New IO.MemoryStream

@@ -113,8 +113,6 @@ Public Class FinanceTests
         Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "JNL", eDocumentReferenceType.Journal)
         Dim lEnteredID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
-        AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
-        AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
 
         Dim typJournal As New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .Amount = 250, .GL_PeriodID = lPeriodID, .JournalDate = #3/15/2026#, .Active = DBConnector.YesNoType.Yes}
         typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.JournalLineNo = 1, .GL_AccountID = 11, .Amount = 250, .Description = "Expense"},

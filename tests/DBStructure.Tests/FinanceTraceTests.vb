@@ -6,8 +6,6 @@ Public Class FinanceTraceTests
     <Fact>
     Public Sub BulkPaymentSavedAsADraftAndThenCommittedTakesAPaymentNumberInPlaceOfItsFolio()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "PRE_CREDITOR_PAYMENT_BULK", "FMS_CreditorPayment_Bulk", "FolioNo", "BF")
-        AddAutoNumber(typConnection, "CREDITOR_PAYMENT_BULK", "FMS_CreditorPayment_Bulk", "PaymentNo", "BP")
         Dim typBulk As New cls_FMS_CreditorPayment_Bulk With {.PaymentDate = #3/25/2026#, .PaymentsDueUptoDate = #3/31/2026#, .PaymentReference = "March run", .TotalAmount = 350, .Cheque_Auto_AccountID = 5}
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPayment_Bulk.GetSQL_InsertCreditorPayment_Bulk(typBulk, False, typConnection)))
         Dim typDraft As cls_FMS_CreditorPayment_Bulk = clsCreditorPayment_Bulk.GetFMS_CreditorPayment_Bulk(" WHERE [PaymentReference] = 'March run'", typConnection)

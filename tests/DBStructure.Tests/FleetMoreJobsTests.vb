@@ -101,8 +101,6 @@ Public Class FleetMoreJobsTests
     <Fact>
     Public Sub CorrectedFuelFillMovesItsOwnDistanceAndTheNextFillsOn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "FLEET", "Fleet", "FleetNo", "T")
-        TestDatabase.AddAutoNumber(typConnection, "FUEL_TRANSACTION", "TMS_FuelTransaction", "TransNumber", "F")
         Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
         TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "FUEL", 3)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
@@ -210,7 +208,6 @@ Public Class FleetMoreJobsTests
         Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
         Dim lReasonID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "Over maximum work hours", eFatigueReason.OverMaxWorkHours)
         Dim lDestinationID As Long = TestDatabase.AddParam(typConnection, "TRIP_PLAN_BREAK_TYPE", "Destination", eTripPlanBreakType.Destination)
-        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
         ' Fourteen hours' driving from 06:00 to the destination at 20:00, with no break.
         Dim typPlan As New cls_TMS_TripPlan With {.DriverID = lDriverID, .TimeZoneID = lTimeZoneID, ._DriverTimeZoneID = lTimeZoneID, .EstStartDateTime = #3/2/2026 6:00:00 AM#, .EstFinishDateTime = #3/2/2026 8:00:00 PM#,

@@ -44,9 +44,6 @@ Public Class LedgerTests
         lPostedID = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
         AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "CORRECTING", eJournalReviewProcessStatus.Correcting)
         AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "CORRECTING_POSTED", eJournalReviewProcessStatus.Correcting_Posted)
-        AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
-        AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
-        AddAutoNumber(typConnection, "JOURNAL_POSTING_BATCHNO", "FMS_JournalHeader", "BatchNo", "B")
         Dim typJournal As New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .JournalTypeID = lGeneralID, .Amount = 250, .GL_PeriodID = lPeriodID, .JournalDate = #3/15/2026#, .Active = DBConnector.YesNoType.Yes}
         typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.JournalLineNo = 1, .GL_AccountID = lExpenseID, .GL_LocationID = lLocationID, .Amount = 250, .Description = "Expense"},
                                     New cls_FMS_JournalDetail With {.JournalLineNo = 2, .GL_AccountID = lAccruedID, .GL_LocationID = lLocationID, .Amount = -250, .Description = "Accrued"}}

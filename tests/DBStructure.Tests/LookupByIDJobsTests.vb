@@ -88,7 +88,6 @@ Public Class LookupByIDJobsTests
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
                                                        New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}))
-        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER", "CustomerOrder", "OrderNo", "CO")
         For Each eStatus As eCustOrdPhysicalStatus In {eCustOrdPhysicalStatus.Entered, eCustOrdPhysicalStatus.PartPicked, eCustOrdPhysicalStatus.Picked}
             AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eStatus.ToString(), CInt(eStatus))
         Next
@@ -106,7 +105,7 @@ Public Class LookupByIDJobsTests
 
         clsServerQueue.ProcessQueue(typConnection)
 
-        Assert.Equal("CreateNewSerial: clsServerQueue_1: BOLT, CO0001-00", OnlyMessage(typConnection))
+        Assert.Equal("CreateNewSerial: clsServerQueue_1: BOLT, CO000001-00", OnlyMessage(typConnection))
     End Sub
 
 End Class

@@ -18,7 +18,6 @@ Public Class LookupRoundSevenTests
     <Fact>
     Public Sub APrintedCreditNoteNamesTheInvoiceItCreditsAndTheDebtorOfItsLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""5"" Y=""1"" WIDTH=""150"" HEIGHT=""6"">%InvoiceNo% credits %CreditInvoiceNo%</LABEL></HEADER>"}),
                                           ({"DebtorHeader", "<LABEL X=""5"" Y=""%LineYPlus%"" WIDTH=""150"" HEIGHT=""6"">For %DebtorCode% %DebtorDesc%</LABEL>"}),
                                           ({"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}), ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}

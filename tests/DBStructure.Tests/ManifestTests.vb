@@ -178,7 +178,6 @@ Public Class ManifestTests
     Public Sub ManifestKeepsItsDriversTimesAndExtraCosts()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')"))
         Dim lDepotID As Long = dbc.Identity
         Dim lHourID As Long = TestDatabase.AddParam(typConnection, "UOM", "HR", 0)

@@ -7,7 +7,6 @@ Public Class ManufacturingLastJobsTests
     Public Sub FullCompletionSharesEachUsedBatchOutOverTheCompletions()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
         For Each lProductID As Long In {lPaint, lResin}
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lProductID}}))
@@ -58,8 +57,6 @@ Public Class ManufacturingLastJobsTests
     Public Sub ConsumableMarkedForAutoIssueIsIssuedFromItsBinWhenTheCardIsSaved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lLabel As Long = FormulaTests.SeedProduct(typConnection, "LABEL")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lLabel}}))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', 3)"))

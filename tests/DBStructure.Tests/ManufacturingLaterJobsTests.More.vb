@@ -143,7 +143,6 @@ Partial Public Class ManufacturingLaterJobsTests
     Public Sub IssuedPickJobMovesItsPartsToWorkInProgressAndCountsThemOnTheJob()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
         Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
         Dim lFrame As Long = FormulaTests.SeedProduct(typConnection, "FRAME"), lTube As Long = FormulaTests.SeedProduct(typConnection, "TUBE")
         Dim lTubeUnitID As Long = CLng(dbc.GetDataSet("SELECT [ID] FROM [ProdAltUOM] WHERE [ProductID] = " & lTube).Tables(0).Rows(0)(0))
@@ -190,7 +189,6 @@ Partial Public Class ManufacturingLaterJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lResin As Long
         Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD_SUB", "FML_BatchCard", "BatchNumber", "-")
         Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
         ' 50 of the 200 card are made.
         Dim lCardID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_BatchCard] WHERE [Quantity] = 200").Tables(0).Rows(0)(0))
@@ -218,7 +216,6 @@ Partial Public Class ManufacturingLaterJobsTests
     Public Sub BatchCardChangedMovesItsCommitmentAndIsLogged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty], [MFGCommittedQty]) VALUES (-1, @ProductID, 3, 500, 10)", New Hashtable From {{"@ProductID", lResin}}))
         Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}

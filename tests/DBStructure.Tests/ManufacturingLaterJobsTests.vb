@@ -145,8 +145,6 @@ Partial Public Class ManufacturingLaterJobsTests
     <Fact>
     Public Sub ProposedCostUpdateIsCommittedLaterAndSetsTheProductCost()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "PRE_MFGCOST_UPDATE", "MFG_CostUpdate", "FolioNo", "F")
-        TestDatabase.AddAutoNumber(typConnection, "MFG_COST_UPDATE", "MFG_CostUpdate", "UpdateNo", "U")
         Dim lProductID As Long
         Dim typUpdate As cls_MFG_CostUpdate = CostUpdateTests.NewCostUpdate(typConnection, lProductID)
         ' A second line, not ticked for the update.

@@ -304,7 +304,6 @@ Public Class ManufacturingMoreJobsTests
     <Fact>
     Public Sub GeneratedPickJobIsTheJobsActiveOneAndItsQuantityChangedWithoutIssuing()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
         Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
         Dim lFrame As Long = MfgJobTests.SeedProduct(typConnection, "FRAME"), lTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, lScheduledID)

@@ -3,8 +3,6 @@ Partial Class ManufacturingRoundSixTests
     <Fact>
     Public Sub ReadBatchCardShowsTheCodesOfItsUnits()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
-        clsParamVar.Reset(typConnection, "AUTO_NUMBER")
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
         Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, FormulaTests.SeedProduct(typConnection, "SOLVENT"), 0D)
         Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 100, .FormulaID = typFormula.ID, .FormulaQty = 100, .UOMID = typFormula.UOMID, .WarehouseID = 3,

@@ -355,7 +355,6 @@ Public Class ManufacturingRoundSixTests
     Public Sub PickJobLinesShowTheStockInTheirUnitWithoutTheJobsOwnCommitment()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
         Dim lFrame As Long = MfgJobTests.SeedProduct(typConnection, "FRAME"), lTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled))
         Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))

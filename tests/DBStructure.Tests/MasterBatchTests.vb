@@ -14,8 +14,6 @@ Public Class MasterBatchTests
     ''' entered (or forecast), made by the PAINT formula's procedure on work centre MIX1; sets lResin.
     ''' </summary>
     Friend Shared Function NewMasterBatch(typConnection As clsConnectionVars, ByRef lResin As Long, Optional lShiftID As Long = 0, Optional bForecast As Boolean = False) As cls_FML_MasterBatch
-        TestDatabase.AddAutoNumber(typConnection, "MASTER_BATCH", "FML_MasterBatch", "BatchNumber", "M")
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
         lResin = SeedProduct(typConnection, "RESIN")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))

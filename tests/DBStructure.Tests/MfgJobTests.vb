@@ -194,7 +194,6 @@ Public Class MfgJobTests
     <Fact>
     Public Sub PickJobOfAnMfgJobIsNumberedAfterItAndReadWithItsLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
         Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
@@ -276,7 +275,6 @@ Public Class MfgJobTests
     <Fact>
     Public Sub CancelledPickJobOfAnMfgJobReleasesTheBinsItReserved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
         Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")

@@ -3,7 +3,6 @@ Partial Class OrderFinancePrintTests
     <Fact>
     Public Sub ConsignmentInvoiceIsPreviewedAndABatchIsSentToThePrinterChosen()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         For Each kvp In New Dictionary(Of String, String) From {{"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label("Tax invoice %InvoiceNo%") & "</HEADER>"},
                                                                 {"ConsignmentHeader", Label("Consignment %ConNumber%")},
                                                                 {"LineDetail", "<LABEL X=""10"" Y=""%LineY3%"" WIDTH=""100"" HEIGHT=""6"">%Description% %ChargeAmount%</LABEL>"},

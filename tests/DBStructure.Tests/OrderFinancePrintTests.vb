@@ -58,7 +58,6 @@ Public Class OrderFinancePrintTests
 
     ''' <summary>Two customer orders entered, CO000001 and CO000002, each of 5 cartons; returns their IDs.</summary>
     Private Shared Function AddTwoCustomerOrders(typConnection As clsConnectionVars) As List(Of Long)
-        CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
         Dim lStatusID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
@@ -304,7 +303,6 @@ Public Class OrderFinancePrintTests
 
     ''' <summary>A customer order bulk slip with one order CO1; returns the slip's ID.</summary>
     Private Shared Function AddBulkSlipWithAnOrder(typConnection As clsConnectionVars) As Long
-        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
         Dim lEnteredID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}
         Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection), typConnection.chlHandler.GetMessageHistory())

@@ -5,7 +5,6 @@ Partial Public Class OrderJobsTests
     Public Sub AcceptedQuoteBecomesAConfirmedSalesOrderAndTheQuoteRecordsIt()
         Dim lCartonID, lEnteredID As Long
         Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
         Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Confirmed", eSalesOrdPhysicalStatus.Confirmed)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         Dim lAcceptedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "Accepted", 7)
@@ -32,7 +31,6 @@ Partial Public Class OrderJobsTests
     <Fact>
     Public Sub CustomerOrderIsTotalledFromItsLinesCountingShippedItemsOncePicking()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
-        CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
         Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [ProdAltUOM] SET [Weight] = 2.5, [Volume] = 0.02 WHERE [ID] = @ID", New Hashtable From {{"@ID", lCartonID}}))
@@ -59,7 +57,6 @@ Partial Public Class OrderJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [ProdAltUOM] SET [Weight] = 1.5, [Volume] = 0.5 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(4)}}))
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today, .CustomerReference = "Inbound 8"}
         typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6, .ServiceQuantity = 6}}
         Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
@@ -81,7 +78,6 @@ Partial Public Class OrderJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         PurchaseOrderDetailsTests.ForgetPreferencesOfEarlierDatabases()
         Try
-            PurchasingTests.SeedOrderNumbering(typConnection)
             Dim lProductID As Long
             Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
             Dim lLastCostID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('COST_UPDATE_METHOD', 'LAST', 'Last cost', @Method)", New Hashtable From {{"@Method", CInt(eCostUpdateMethod.LastCost)}})
@@ -257,7 +253,6 @@ Partial Public Class OrderJobsTests
     <Fact>
     Public Sub CustomerOrderBulkSlipAssignedToAPickerIsUnassignedOnlyByThatPicker()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
         Dim lAnnaID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')", Nothing)
         Dim lBenID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ben', 'Ben')", Nothing)
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, lBenID)
@@ -320,7 +315,6 @@ Partial Public Class OrderJobsTests
     Public Sub SalesBulkSlipWithNoOrderReadyToPickIsNotKept()
         Dim lCartonID, lEnteredID As Long
         Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
         ' Only confirmed or part-picked orders are picked for a slip; this one is still entered.
         Dim typOrder As cls_SalesOrder = SalesOrderTests.NewSalesOrder(lEnteredID, lCartonID, 5)
         Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))

@@ -41,8 +41,6 @@ Partial Public Class OrderJobsTests
     <Fact>
     Public Sub CommittedReceiptPaidWithAVoucherSpendsItsValue()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
         AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
@@ -104,7 +102,6 @@ Partial Public Class OrderJobsTests
     <Fact>
     Public Sub PurchaseOrderForAnOutsideMovementCarriesItsQuantityAndCostToTheJob()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        PurchasingTests.SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
         Insert(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (0, @ProductID, 1, 24)", New Hashtable From {{"@ProductID", lProductID}})

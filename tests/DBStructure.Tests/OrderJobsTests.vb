@@ -25,7 +25,6 @@ Public Class OrderJobsTests
     <Fact>
     Public Sub PurchaseOrderChargesAreSavedReadBackWithTheirCodeAndReplacedOnUpdate()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        PurchasingTests.SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
         Dim lFreightID As Long = AddCode(typConnection, "PURCHASE_EXTRA_CHARGE", "FRT", "Freight")
@@ -123,7 +122,6 @@ Public Class OrderJobsTests
     <Fact>
     Public Sub ShipmentLabelsOfACustomerOrderAreReplacedAndItsShipmentIsTotalled()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
-        CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'SHOW_CARRIER_TAB', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
         ' A pallet, of no commodity (NumField8).
@@ -278,7 +276,6 @@ Public Class OrderJobsTests
     Public Sub IndentOrderForASalesOrderIsLinkedToItsLineAndChecksOfALinkNameWhatDiffers()
         Dim lCartonID, lEnteredID As Long
         Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
-        PurchasingTests.SeedOrderNumbering(typConnection)
         Dim typSalesOrder As cls_SalesOrder = SalesOrderTests.NewSalesOrder(lEnteredID, lCartonID, 5)
         Assert.NotEqual("", clsSalesOrder.InsertSalesOrder(typSalesOrder, False, False, False, False, typConnection))
         Dim lSalesLineID As Long = typSalesOrder.SalesOrderLines(0).ID
@@ -306,7 +303,6 @@ Public Class OrderJobsTests
     <Fact>
     Public Sub BulkSlipDeliveryRunsAreReplacedAndReadBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
         Dim lRunIDs As New Dictionary(Of String, Long)
         For Each sRun As String In {"NORTH", "EAST", "WEST"}
             lRunIDs(sRun) = Insert(typConnection, "INSERT INTO [DeliveryRun] ([Code], [Description], [Active]) VALUES (@Code, @Code, 1)", New Hashtable From {{"@Code", sRun}})
@@ -329,7 +325,6 @@ Public Class OrderJobsTests
     <Fact>
     Public Sub QuoteSavedAgainLeavesOutTheLinesMarkedDeleted()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
         Dim typQuote As cls_SalesOrder = SalesQuoteTests.NewOrder(SalesQuoteTests.AddStockedProduct(typConnection))
         Dim typFirst As cls_SalesOrderLine = typQuote.SalesOrderLines(0)
         typQuote.SalesOrderLines = {typFirst, New cls_SalesOrderLine With {.LineNumber = "2", .ProductID = 31, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 1, .ProductUOMID = typFirst.ProductUOMID, .UnitPrice = 2.5, .LineExtension = 2.5}}

@@ -81,7 +81,6 @@ Public Class OrderLastJobsTests
     <Fact>
     Public Sub CustomerOrderBulkSlipDeletedIsNoLongerFound()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
         Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .WarehouseID = 4}
         Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection))
         Dim typOther As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 4), .WarehouseID = 4}

@@ -136,7 +136,6 @@ Public Class OrderLaterJobsTests
     <Fact>
     Public Sub GatheredRequestEditedReplacesItsLinesAndALineIsRepricedAndAllocatedItsOrderLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "PURCHASEREQUESTTOORDER", "PurchaseRequestToOrder", "RequestToOrderNo", "RO")
         Dim typGather As New cls_PurchaseRequestToOrder With {.SupplierID = 3, .WarehouseID = 4, .ProductID = 31}
         typGather.RequestToOrderLines = {New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 51, .SupplierID = 3, .CostPrice = 2.5D},
                                          New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 52, .SupplierID = 3, .CostPrice = 4D}}
@@ -237,7 +236,6 @@ Public Class OrderLaterJobsTests
         Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 0, lCartonID, lBatchBinID)
-        PurchasingTests.SeedOrderNumbering(typConnection)
         Dim typSalesOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
         Dim lBinID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [BinLocationID] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0))
         Dim lIndentID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Param] WHERE [Param] = 'PURCHASE_ORDER_TYPE' AND [Code] = 'INDENT'").Tables(0).Rows(0)(0))
@@ -318,8 +316,6 @@ Public Class OrderLaterJobsTests
     <Fact>
     Public Sub PrintedTemplateIsFlaggedAndGivenItsStatusAndAReprintedBulkSlipCountsItsVersions()
         Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_BULK_SLIP", "SalesOrderBulkSlip", "SlipNumber", "BS")
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_TEMPLATE", "SalesOrder_Template", "OrderNo", "ST")
         Dim typTemplate As cls_SalesOrder = SalesQuoteTests.NewOrder(SalesQuoteTests.AddStockedProduct(typConnection))
         Assert.Equal("ST0001", clsSalesOrder_Template.InsertSalesOrder(typTemplate, typConnection))
         Dim typSlip As New cls_SalesOrderBulkSlip With {.DateCreated = New Date(2026, 8, 3), .WarehouseID = 4, .DateWanted = New Date(2026, 8, 4), .PrintNeededFlag = DBConnector.YesNoType.Yes}
@@ -367,7 +363,6 @@ Public Class OrderLaterJobsTests
     <Fact>
     Public Sub PurchaseRequestEditedKeepsChangesAddsAndRemovesItsLines()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True, .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves", .QtyRequested = 12, .QtyApproved = 12, .WarehouseID = 1},
                                            New cls_PurchaseRequestLine With {.LineNumber = "2", .ProductDesc = "Goggles", .QtyRequested = 2, .QtyApproved = 2, .WarehouseID = 1}}

@@ -12,7 +12,6 @@ Public Class OrderRoundSevenTests
     Public Sub BulkSlipsConsignmentLabelsAreLaidOutForItsPrinter()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
         Dim lEnteredID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}
         Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection), typConnection.chlHandler.GetMessageHistory())

@@ -379,8 +379,6 @@ Public Class OrderRoundSixTests
     <Fact>
     Public Sub LinesOfAnOrderAQuoteAndATemplateAreReadBackByTheirID()
         Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_TEMPLATE", "SalesOrder_Template", "OrderNo", "ST")
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         ' The product is kept in units (its stock-on-hand unit, as every product has one).
@@ -409,7 +407,6 @@ Public Class OrderRoundSixTests
     Public Sub CustomerOrderLineSavedWithItsBinKeepsItsBatchDetailAndReservesTheBin()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (4, 'A-01', 'Aisle A')"))
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (3, 31, 4, @BinID, 100)", New Hashtable From {{"@BinID", dbc.Identity}}))

@@ -69,12 +69,6 @@ Public Class OrderTests
         Assert.DoesNotContain("SO000043", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, digits and starting number.</summary>
-    Private Shared Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String, ByVal iDigits As Integer, ByVal iStart As Integer)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', @Digits, @Start)",
-                                                       New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}, {"@Digits", iDigits}, {"@Start", iStart}}))
-    End Sub
-
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an order's address calls no geocoder.</summary>
     Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -158,15 +152,14 @@ Public Class OrderTests
     <Fact>
     Public Sub SavedPurchaseRequestIsNumberedAndFoundAgainWithItsLines()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
         Dim typRequest As cls_PurchaseRequest = NewSundryRequest()
 
         Dim sRequestNo As String = clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection)
         Dim typRead As cls_PurchaseRequest = clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection)
         Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [PurchaseRequestID], [ProductDesc], [SOHQtyRequested], [SOHQtyApproved] FROM [PurchaseRequestLine]")
 
-        Assert.Equal("PR000001", sRequestNo)
-        Assert.Equal("PR000001", typRead.RequestNo)
+        Assert.Equal("PR0001", sRequestNo)
+        Assert.Equal("PR0001", typRead.RequestNo)
         Assert.Equal("Workshop gloves", typRead.Reference)
         Assert.Equal(New Date(2026, 5, 4), typRead.RequestDate)
         Assert.Equal("Hilltop", typRead.ReceiverAddress.Suburb)
@@ -181,7 +174,7 @@ Public Class OrderTests
     <Fact>
     Public Sub NextDocumentNumberFollowsTheHighestNumberOfTheSameShape()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField1] = @Digits WHERE [Param] = 'AUTO_NUMBER' AND [Code] = @Code", New Hashtable From {{"@Digits", 6}, {"@Code", clsAutoNumber.PurchaseRequest}}))
         ' Only numbers of the prefix and six digits count: a longer one and another prefix are passed over.
         For Each sNo In {"PR000041", "PR9999999", "PX000500", "PR00A900"}
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseRequest] ([RequestNo]) VALUES (@No)", New Hashtable From {{"@No", sNo}}))
@@ -195,7 +188,6 @@ Public Class OrderTests
     <Fact>
     Public Sub PurchaseRequestWithoutLinesIsNotSaved()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
         Dim typRequest As cls_PurchaseRequest = NewSundryRequest()
         typRequest.PurchaseRequestLines = Nothing
 
@@ -272,7 +264,6 @@ Public Class OrderTests
     <Fact>
     Public Sub SavedSalesOrderIsNumberedAndCommitsItsStock()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
         Dim lStockID As Long = AddStockRow(typConnection)
         Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         ' The statuses are cached for the process; a new instance reloads them, as after they change.
@@ -281,7 +272,7 @@ Public Class OrderTests
         Dim sOrderNo As String = clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection)
         Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [SalesOrderID], [QtyOrdered], [SOHQuantity] FROM [SalesOrderLine]")
 
-        Assert.Equal("SO000001", sOrderNo)
+        Assert.Equal("SO0001", sOrderNo)
         Assert.Equal("PO-900", clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).CustomerReference)
         Assert.Equal(1, dtsLines.Tables(0).Rows.Count)
         Assert.Equal(typOrder.ID, CLng(dtsLines.Tables(0).Rows(0)("SalesOrderID")))
@@ -294,13 +285,12 @@ Public Class OrderTests
     <Fact>
     Public Sub UpdatedSalesOrderMovesItsCommitmentToTheNewQuantityAndStatus()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
         Dim lStockID As Long = AddStockRow(typConnection)
         Dim lForecastID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Forecast)
         Dim lEnteredID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         Dim typOrder As cls_SalesOrder = NewSalesOrder(lForecastID, AddCartonUOM(typConnection))
-        Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+        Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
         Dim sCommitted As String = "SELECT [FcstCommittedQty], [CommittedQty] FROM [WMS_ProdWH] WHERE [ID] = " & lStockID
         ' A forecast order commits its stock as forecast only.
         Assert.Equal(60D, CDec(typConnection.dbcConnector.GetDataSet(sCommitted).Tables(0).Rows(0)("FcstCommittedQty")))
@@ -321,7 +311,6 @@ Public Class OrderTests
     <Fact>
     Public Sub CancelledSalesOrderReleasesItsCommitmentAndItsVouchers()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
         Dim lStockID As Long = AddStockRow(typConnection)
         Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         Dim lCancelledID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Cancelled)
@@ -335,7 +324,7 @@ Public Class OrderTests
         Dim typVoucher As New cls_Vouchers With {.VoucherNo = "V200", .VoucherValue = 30, .IssueDate = New Date(2026, 7, 1), .ExpiryDate = New Date(2027, 7, 1)}
         Assert.True(clsVouchers.InsertVouchers(typVoucher, typConnection))
         typOrder.SalesOrderLines(0).VoucherID = typVoucher.ID
-        Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+        Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
         Assert.True(clsVouchers.ActivateVoucher(typVoucher.ID, typOrder, False, typConnection))
 
         Assert.True(clsSalesOrder.CancelSalesOrder(typOrder.ID, typConnection))
@@ -350,10 +339,9 @@ Public Class OrderTests
     <Fact>
     Public Sub CancelledPurchaseRequestAndItsLinesTakeTheCancelledStatus()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR", 6, 1)
         Dim typRequest As cls_PurchaseRequest = NewSundryRequest()
         typRequest.StatusID = clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
-        Assert.Equal("PR000001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
 
         Assert.True(clsPurchaseRequest.CancelPurchaseRequest(typRequest.ID, typConnection))
 
@@ -369,11 +357,10 @@ Public Class OrderTests
     <Fact>
     Public Sub ManualPriceChangeOnASavedOrderIsAudited()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
         AddStockRow(typConnection)
         Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
-        Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
+        Assert.Equal("SO0001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
 
         Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrderDetail(typOrder.ID, typConnection)
         typRead.SalesOrderLines(0).ManualPrice = DBConnector.YesNoType.Yes

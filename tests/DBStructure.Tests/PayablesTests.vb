@@ -19,7 +19,6 @@ Public Class PayablesTests
     <Fact>
     Public Sub NewCreditorInvoiceIsNumberedAndSavedWithItsDistributions()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Dim lCreditorID As Long = AddCreditor(typConnection)
         Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(lCreditorID)
 
@@ -52,8 +51,6 @@ Public Class PayablesTests
     <Fact>
     Public Sub CommittedPaymentIsNumberedAndSettlesTheInvoiceInTheCreditorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
-        AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
         Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
         Dim lPaymentTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
@@ -146,7 +143,6 @@ Public Class PayablesTests
     <Fact>
     Public Sub EditingAnInvoiceNotYetUpdatedRewritesItsDistributions()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(AddCreditor(typConnection))
         Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
 
@@ -168,7 +164,6 @@ Public Class PayablesTests
     <Fact>
     Public Sub PaymentNotCommittedTakesAFolioNumberAndPostsNothingToTheLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "PRE_CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "FolioNo", "F")
         Dim lCreditorID As Long = AddCreditor(typConnection)
         Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/20/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .ExchangeRate = 1}
         typPayment.Details = {New cls_FMS_CreditorPaymentsLines With {.DocRefTypeID = 5, .DocRefID = 9, .AmountPaid = 40, ._OpeningBalance = 40}}
@@ -189,7 +184,6 @@ Public Class PayablesTests
     <Fact>
     Public Sub DraftPaymentIsRolledBackWithItsLinesButACommittedOneIsNot()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "PRE_CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "FolioNo", "F")
         Dim lCreditorID As Long = AddCreditor(typConnection)
         Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/20/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .ExchangeRate = 1}
         typPayment.Details = {New cls_FMS_CreditorPaymentsLines With {.DocRefTypeID = 5, .DocRefID = 9, .AmountPaid = 40, ._OpeningBalance = 40}}
@@ -328,7 +322,6 @@ Public Class PayablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger}, typConnection)
         Try
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim lYearID As Long
             Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
             Dim lInvoiceTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
@@ -362,7 +355,6 @@ Public Class PayablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger}, typConnection)
         Try
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim lYearID As Long
             OpenMarch2026(typConnection, lYearID)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
@@ -394,7 +386,6 @@ Public Class PayablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger}, typConnection)
         Try
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             OpenMarch2026(typConnection, 0)
             Dim lCreditorID As Long
             Dim typInvoice As cls_FMS_CreditorInvoice = MerchantInvoice(typConnection, -100, lCreditorID)
@@ -414,7 +405,6 @@ Public Class PayablesTests
     <Fact>
     Public Sub CancelledInvoiceFreesItsPurchaseOrderAndFlagsItsStockCostsForRedistribution()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(AddCreditor(typConnection))
         Assert.True(clsCreditorInvoice.InsertFMS_CreditorInvoice(typInvoice, typConnection))
         Dim colParameters As New Hashtable From {{"@InvoiceID", typInvoice.ID}, {"@StatusID", clsPurchaseOrderFinStatusVar.GetValue(ePurchaseOrderFinStatus.Invoiced, typConnection)}}
@@ -442,7 +432,6 @@ Public Class PayablesTests
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger With {.TradeCreditorsLocationID = lLocationID}}, typConnection)
         Try
-            AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim typInvoice As cls_FMS_CreditorInvoice = NewInvoice(AddCreditor(typConnection))
             typInvoice.InvoiceDistributions = {New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 61, .GL_LocationID = lLocationID, .Description = "Freight", .Amount = 100},
                                                New cls_FMS_CreditorInvoiceDist With {.GL_AccountID = 23, .GL_LocationID = lLocationID, .Description = "GST", .Amount = 10},
@@ -467,7 +456,6 @@ Public Class PayablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New ClientLedger With {.ServiceTax = True}}, typConnection)
         Try
-            AddAutoNumber(typConnection, clsAutoNumber.CreditorServiceInvoice, "FMS_CreditorInvoice", "InvoiceNo", "CS")
             Dim lYearID As Long
             Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)

@@ -12,7 +12,6 @@ Public Class PaymentTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lCancelledID As Long
         Dim lEnteredID As Long = SeedPaymentStatuses(typConnection, lCancelledID)
-        TestDatabase.AddAutoNumber(typConnection, "DRIVER_PAYMT", "TMS_DriverPaymtHeader", "PaymentNo", "DP")
         Dim typPayment As New cls_TMS_DriverPaymtHeader With {.PaymentDate = #3/6/2026#, .DriverID = 7, .HourlyRate = 30, .Notes = "Week 10", .TotalDeliveryHours = 8, .TotalDeliveryCost = 240, .NetAmount = 240, .TotalAmount = 240, .StatusID = lEnteredID}
         typPayment.Detail = {New cls_TMS_DriverPaymtDetail With {.WorkingDate = #3/2/2026#, .WorkingHours = 5, .HourlyRate = 30, .LineNotes = "Monday"},
                              New cls_TMS_DriverPaymtDetail With {.WorkingDate = #3/3/2026#, .WorkingHours = 3, .HourlyRate = 30, .LineNotes = "Tuesday"}}
@@ -36,7 +35,6 @@ Public Class PaymentTests
     <Fact>
     Public Sub DriversOneOffPaymentIsNumberedAndReadBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "DRIVER_PAYMENT", "TMS_DriverPayment", "PaymentNo", "P")
         Dim typPayment As New cls_TMS_DriverPayment With {.PaymentDate = #3/6/2026#, .DriverID = 7, .RunsheetID = 12, .Amount = 55.5, .Remarks = "Tolls"}
 
         Assert.True(clsDriverPayment.InsertTMS_DriverPayment(typPayment, typConnection), typConnection.chlHandler.GetMessageHistory())
@@ -55,7 +53,6 @@ Public Class PaymentTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lCancelledID As Long
         Dim lEnteredID As Long = SeedPaymentStatuses(typConnection, lCancelledID)
-        TestDatabase.AddAutoNumber(typConnection, "SUBCONTRACTOR_PAYMENT", "SubcontractorPaymentHeader", "PaymentNo", "SP")
         Dim typPayment As New cls_SubcontractorPaymentHeader With {.PaymentDate = #3/6/2026#, .SubcontractorID = 4, .HourlyRate = 45, .TotalPickupHours = 2, .TotalPickupCost = 90, .NetAmount = 90, .TotalAmount = 90, .StatusID = lEnteredID}
         typPayment.Detail = {New cls_SubcontractorPaymentDetail With {.WorkingDate = #3/2/2026#, .WorkingHours = 2, .HourlyRate = 45, .LineNotes = "Pickups"}}
 

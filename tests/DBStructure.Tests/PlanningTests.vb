@@ -27,7 +27,6 @@ Public Class PlanningTests
                                                        New Hashtable From {{"@WorkCentreID", lWorkCentreID}}))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_ProcedureFinProduct] ([ProcedureID], [ProductID], [LabourHours], [OverheadHours], [NumberOfPersons], [UnitsPerHour], [UnitsPerShift]) VALUES (1, @ProductID, 0, 0, 1, 100, 800)",
                                                        New Hashtable From {{"@ProductID", lProductID}}))
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'BATCH_CARD', 'Batch card', 'FML_BatchCard', 'BatchNumber', 'B', '', 4, 1)"))
         Dim typCard As New cls_FML_BatchCard With {.ProductID = lProductID, .FormulaID = 1, .ProcedureID = 1, .Quantity = decQuantity, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/4/2027#, .EnteredDate = #1/1/2027#}
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('RESIN', 'Resin')"))
         typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = typConnection.dbcConnector.Identity, .StdQuantity = 100, .MixName = "Mix", ._SOHConvQty = 1}}

@@ -118,8 +118,6 @@ Public Class PreInvoiceTests
         AddServiceChargeSetUp(typConnection, lReadyID, lPreInvoicedID)
         Dim lInvoicedID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "INVOICED", 5)
         clsWMS_Variables.Initialise(typConnection)
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "CREDIT_NOTES", "FMS_InvoiceHeader", "InvoiceNo", "CRN")
         Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", 1)
         AddParam(typConnection, "INVOICE_RECORD_TYPE", "CRN", 2)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
@@ -158,7 +156,6 @@ Public Class PreInvoiceTests
         For nType As Integer = 1 To 6
             AddParam(typConnection, "ASSET_TRANSACTION_TYPE", CStr(nType), nType)
         Next
-        AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         Dim typAsset As New cls_AMS_Asset With {.ProductID = 1, .LocationID = 3, .PurchaseDate = #7/1/2025#, .PurchaseCost = 1200}
         Assert.True(clsAsset.InsertAMS_Asset(typAsset, typConnection))
         ' Two months of 20.00 book and 25.00 tax depreciation in GL year 1, and the initial amounts brought in (year 0), which the sum leaves out.
@@ -187,7 +184,6 @@ Public Class PreInvoiceTests
         For nType As Integer = 1 To 6
             AddParam(typConnection, "ASSET_TRANSACTION_TYPE", CStr(nType), nType)
         Next
-        AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         Dim typPeriod As New cls_FMS_GL_Calendar With {.GLPeriod = "202601", .PeriodStartDate = #1/1/2026#, .PeriodEndDate = #1/31/2026#, .PeriodName = "January", .PeriodShortName = "Jan"}
         Assert.True(clsGL_Year.InsertFMS_GL_Year(New cls_FMS_GL_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #12/31/2026#, .NoOfPeriods = 12}, typConnection))
         typPeriod.YearID = typConnection.dbcConnector.Identity()

@@ -129,7 +129,6 @@ Public Class PrintJobsTests
     Public Sub ASalesQuotePrintsToPdf()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D012', 'Harbour Traders')"))
         Dim lDebtorID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
@@ -157,7 +156,6 @@ Public Class PrintJobsTests
     <Fact>
     Public Sub APurchaseRequestPrintsToPdf()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
-        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_REQUEST", "PurchaseRequest", "RequestNo", "PR")
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True,
                                                         .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
@@ -215,7 +213,6 @@ Public Class PrintJobsTests
     Public Sub APalletLoadPrintsToPdfWithItsPallets()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "PALLET_LOAD", "WMS_PalletLoad", "LoadNo", "PL")
         Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "PALLET_LOAD_STATUS", "ENTERED", 1)
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D012', 'Harbour Traders')"))
         Dim lDebtorID As Long = dbc.Identity

@@ -24,7 +24,6 @@ Public Class PrintingTests
         typInfo.PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}
         typInfo.OperationAddress = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}
         Assert.True(clsCompanyInfo.SaveCompanyInfo(typInfo, typConnection))
-        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_ORDER", "PurchaseOrder", "OrderNo", "PO")
         Assert.True(db.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
         Dim lProductID As Long = db.Identity
         Dim lUOMID As Long = TestDatabase.AddParam(typConnection, "UOM", "CTN", 0)

@@ -64,10 +64,8 @@ Public Class ProductionLineTests
         Dim lLineID As Long = SeedProductionLine(typConnection, "LINE1")
         Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "VANS", 0)
         Dim lStageID As Long = TestDatabase.AddParam(typConnection, "MFG_PRODUCTION_STAGE", "NEW", 0, 1)
-        ' VINs are numbered from the prefix in force on the day, runs from their own numbering.
+        ' VINs are numbered from the prefix in force on the day.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [DateField1]) VALUES ('VIN_PREFIX', '6T9', 'VIN prefix', 100, 0, '2026-01-01T00:00:00')"))
-        TestDatabase.AddAutoNumber(typConnection, "VIN_NUMBER", "MFG_ProductionSchedule", "VIN", "6T9")
-        TestDatabase.AddAutoNumber(typConnection, "MFG_RUN_NUMBER", "MFG_ProductionSchedule", "RunNumber", "R")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('VAN', 'Van')"))
         Dim lVanID As Long = typConnection.dbcConnector.Identity
         SaveWeekCalendar(typConnection, lLineID)

@@ -9,11 +9,10 @@ Public Class ProductionTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>The BATCH_CARD numbering; returns the Entered batch card status ID (the schema holds the statuses) and sets lForecastID.</summary>
+    ''' <summary>Returns the Entered batch card status ID (the schema holds the statuses) and sets lForecastID.</summary>
     Private Shared Function SeedBatchCardSetup(typConnection As clsConnectionVars, Optional ByRef lForecastID As Long = 0) As Long
         Dim lEnteredID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection))
         lForecastID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Forecast, typConnection))
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'BATCH_CARD', 'Batch card', 'FML_BatchCard', 'BatchNumber', 'B', '', 4, 1)"))
         Return lEnteredID
     End Function
 
@@ -168,7 +167,6 @@ Public Class ProductionTests
     Public Sub PickJobOfABatchCardIsNumberedAfterItReservesItsBinsAndPutsTheCardInProgress()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
         Dim lResin As Long = SeedProduct(typConnection, "RESIN")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
@@ -274,7 +272,6 @@ Public Class ProductionTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
         Dim lResin As Long = SeedProduct(typConnection, "RESIN")
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
@@ -318,7 +315,6 @@ Public Class ProductionTests
     Private Shared Function SeedIssuedResinPick(typConnection As clsConnectionVars, ByRef lResin As Long, ByRef lBins() As Long, ByRef typCard As cls_FML_BatchCard, Optional bIssue As Boolean = True) As cls_FML_BatchPickJob
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
         For Each eStatus As eBatchPickJobStatus In {eBatchPickJobStatus.PickGenerated, eBatchPickJobStatus.Issued}
             Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('BATCH_PICK_JOB_STATUS', @Code, @Code, @Value, @Value)", New Hashtable From {{"@Code", eStatus.ToString}, {"@Value", CInt(eStatus)}}))
         Next

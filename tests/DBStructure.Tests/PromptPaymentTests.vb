@@ -23,7 +23,6 @@ Public Class PromptPaymentTests
     <Fact>
     Public Sub PromptPaymentIsNumberedSavedWithItsLinesAndUsesItsCheque()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
         AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
@@ -58,7 +57,6 @@ Public Class PromptPaymentTests
     Public Sub PromptPaymentsAreDistributedAgainstTheBankAndReopenedWhenTheJournalIsCancelled()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         ' The parameters in the order the test above adds them: the payment statuses are kept for the process.
-        AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
         AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)

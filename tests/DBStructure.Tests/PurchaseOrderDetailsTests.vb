@@ -94,7 +94,6 @@ Public Class PurchaseOrderDetailsTests
     <Fact>
     Public Sub PurchaseRequestsGatheredForOrderingAreNumberedWithTheirLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "PURCHASEREQUESTTOORDER", "PurchaseRequestToOrder", "RequestToOrderNo", "RO")
         Dim typGather As New cls_PurchaseRequestToOrder With {.SupplierID = 3, .WarehouseID = 4, .ProductID = 31}
         typGather.RequestToOrderLines = {New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 51, .SupplierID = 3, .CostPrice = 2.5D},
                                          New cls_PurchaseRequestToOrderLine With {.PurchaseRequestLineID = 52, .SupplierID = 3, .CostPrice = 4D}}
@@ -126,7 +125,6 @@ Public Class PurchaseOrderDetailsTests
     <Fact>
     Public Sub ApprovedRequestIsReversedToEnteredUntilALineIsOrdered()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
         Dim typRequest As cls_PurchaseRequest = SaveApprovedRequest(typConnection)
         Dim sEnteredLine As String = clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Entered, typConnection, ManageParameters.ReturnTypes.ID)
 
@@ -146,7 +144,6 @@ Public Class PurchaseOrderDetailsTests
     <Fact>
     Public Sub RequestIsCompletedWhenItsLastOpenLineIsOrderedAndReadBackWithItsLines()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.PurchaseRequest, "PurchaseRequest", "RequestNo", "PR")
         Dim typRequest As cls_PurchaseRequest = SaveApprovedRequest(typConnection)
         Dim lstLineIDs As List(Of Long) = typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [PurchaseRequestLine] ORDER BY [LineNumber]").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToList()
 
@@ -211,7 +208,6 @@ Public Class PurchaseOrderDetailsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetPreferencesOfEarlierDatabases()
         Try
-            PurchasingTests.SeedOrderNumbering(typConnection)
             Dim lProductID As Long
             Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
             ' Costs are averaged on receipt (INVENTORY_PRICING's BUY_COST_UPDATE_METHOD).

@@ -1,11 +1,6 @@
 ''' <summary>Purchasing on the stand-in database: saving a purchase order with its lines, receipting it into stock (whole or in part, with a back order), cancelling it, and putting received stock away.</summary>
 Public Class PurchasingTests
 
-    ''' <summary>The AUTO_NUMBER parameter PURCHASE_ORDER that numbers the orders (table, column, prefix, digits, starting number).</summary>
-    Friend Shared Sub SeedOrderNumbering(typConnection As clsConnectionVars)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'PURCHASE_ORDER', 'Purchase order', 'PurchaseOrder', 'OrderNo', 'PO', '', 4, 1)"))
-    End Sub
-
     ''' <summary>A product with a unit of measure that holds ConversionQty of its stock unit; returns the unit's ID.</summary>
     Friend Shared Function SeedProductUOM(typConnection As clsConnectionVars, ByRef lProductID As Long, decConversionQty As Decimal) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
@@ -34,7 +29,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub SavedPurchaseOrderIsNumberedWithItsLinesInStockUnits()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -54,7 +48,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub ReceiptedOrderPutsItsStockOnHandAndTakesItOffOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -83,7 +76,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub CancelledOrderIsNoLongerOnOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'PURCHASE_ORDER', 'Purchase Order', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.PurchaseOrder)}}))
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
@@ -126,7 +118,6 @@ Public Class PurchasingTests
     Public Sub IssuedPutawayMovesStockFromTheReceiptBinToItsBin()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_PUTAWAY', 'Putaway', 'WMS_PutAway', 'PutAwayNo', 'PA', '', 4, 1)"))
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Assert.True(db.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'RCV', 'Receiving')"))
@@ -154,7 +145,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub PartReceiptLeavesTheRestOnABackOrderOfTheSameNumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -189,7 +179,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub OrderReadBackInFullKeepsItsBatchesWhenSavedAgain()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -258,7 +247,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub BulkEditOfAnOrderNotLockedByTheUserIsRefused()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -276,7 +264,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub ReceiptScannedOnAHandheldIsAppliedByTheServerQueue()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -306,7 +293,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub BulkEditOfALockedOrderChangesItsLinesAndWhatIsOnOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -334,7 +320,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub LineDeletedFromABulkEditTakesOnlyItsOwnBatchesAndCommitment()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -362,7 +347,6 @@ Public Class PurchasingTests
     <Fact>
     Public Sub OrderIsSavedWithItsLabTestsAndTheAnswersOfItsBatches()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)

@@ -14,8 +14,6 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub NewInvoiceIsNumberedAndSavedWithItsLinesAndDistributions()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "CREDIT_NOTES", "FMS_InvoiceHeader", "InvoiceNo", "CRN")
         Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
 
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
@@ -42,7 +40,6 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub SavingAnExistingInvoiceReplacesItsLinesAndDistributions()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
 
@@ -77,8 +74,6 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub CommittedReceiptIsNumberedAndSettlesTheInvoiceInTheDebtorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
         Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
@@ -115,7 +110,6 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub BankDepositIsNumberedAndTakesInTheReceiptsItCovers()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
         Dim lReceiptIDs(2) As Long
         For i As Integer = 0 To 2
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [BankAccountID], [TotalAmount]) VALUES (@No, 5, @Amount)",
@@ -160,7 +154,6 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub ReconciledStatementMarksItsDepositAndReceiptAndPresentsTheCheque()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = AddBankRecParams(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankDeposit] ([DepositNo], [BankAccountID]) VALUES ('DEP0001', 5)"))
         Dim lDepositID As Long = typConnection.dbcConnector.Identity()
@@ -207,8 +200,6 @@ Public Class ReceivablesTests
     Public Sub PreReceiptIsRolledBackWithItsLinesButACommittedReceiptIsNot()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The parameters in the order the test below adds them: clsCashReceipt keeps their IDs for the process.
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "PRE_CASH_RECEIPT", "FMS_CashReceiptsHeader", "FolioNo", "PR")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lDebtorID)
@@ -232,8 +223,6 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub PreReceiptTakesAFolioNumberAndPostsNothingToTheLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "PRE_CASH_RECEIPT", "FMS_CashReceiptsHeader", "FolioNo", "PR")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lDebtorID)
@@ -257,7 +246,6 @@ Public Class ReceivablesTests
     Friend Shared Function InvoiceToUpdate(ByVal typConnection As clsConnectionVars, ByRef typBASYear As cls_FMS_BAS_Year, ByRef lPeriodID As Long, ByRef lInvoiceDocTypeID As Long, ByRef lInvoiceTxnTypeID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader
         typBASYear = TaxTests.AddBASQuarter(typConnection)
         lPeriodID = LedgerTests.AddOpenMarch(typConnection)
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         lInvoiceDocTypeID = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "CRN", eDocumentReferenceType.Credit)
         lInvoiceTxnTypeID = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
@@ -336,7 +324,6 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub ReplacementInvoiceIsLinkedWithTheInvoiceItReplaces()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Dim typOriginal As cls_FMS_InvoiceHeader = NewInvoice()
         Assert.True(clsInvoice.SaveInvoice(typOriginal, typConnection))
         Dim typReplacement As cls_FMS_InvoiceHeader = NewInvoice()

@@ -11,7 +11,6 @@ Public Class RecordsStorageLaterJobsTests
     <Fact>
     Public Sub ARecordsGridLinesReplaceItsContentsAndActionsAndALineIsEditedAlone()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typRecord As cls_RMS_Records = AddRecord(typConnection, "Lease 2019", 0, eRMS_RecordCurStatus.Receipted)
         typRecord.Contents = {New cls_RMS_Contents With {.Description = "Lease", .Quantity = 1, .Active = 1},
                               New cls_RMS_Contents With {.Description = "Plan", .Quantity = 2, .Active = 1}}
@@ -46,7 +45,6 @@ Public Class RecordsStorageLaterJobsTests
     <Fact>
     Public Sub PuttingAwayABoxPutsAwayTheReceiptedFilesInItToo()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typBox As cls_RMS_Records = AddRecord(typConnection, "Box 1", 0, eRMS_RecordCurStatus.Receipted)
         Dim typFile As cls_RMS_Records = AddRecord(typConnection, "File A", typBox.ID, eRMS_RecordCurStatus.Receipted)
         Dim typStored As cls_RMS_Records = AddRecord(typConnection, "File B", typBox.ID, eRMS_RecordCurStatus.InStorage)
@@ -73,7 +71,6 @@ Public Class RecordsStorageLaterJobsTests
     <Fact>
     Public Sub SigningOutAPickedBoxSignsOutTheFilesReservedWithIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typBox As cls_RMS_Records = AddRecord(typConnection, "Box 1", 0, eRMS_RecordCurStatus.Picked)
         Dim typFile As cls_RMS_Records = AddRecord(typConnection, "File A", typBox.ID, eRMS_RecordCurStatus.Picked)
         Dim typCriteria As New cls_RMS_ReservationSearchCriteria With {.lParentID = typBox.ID, .dteFromDate = Today, .dteToDate = Today.AddDays(3),
@@ -105,7 +102,6 @@ Public Class RecordsStorageLaterJobsTests
     <Fact>
     Public Sub ARecordIsKnownByItsReferenceItsParentAndALockHeldOnAFileInIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typBox As New cls_RMS_Records With {.Title = "Box 1", .Reference = "REF-9"}
         Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
         Dim typFile As cls_RMS_Records = AddRecord(typConnection, "File A", typBox.ID, eRMS_RecordCurStatus.Receipted)
@@ -160,7 +156,6 @@ Public Class RecordsStorageLaterJobsTests
     <Fact>
     Public Sub AnOpenTransferIsFoundForItsRecordAndCompletingItMovesTheRecord()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typBox As cls_RMS_Records = AddRecord(typConnection, "Box 1", 0, eRMS_RecordCurStatus.InStorage)
         Dim typTransfer As New cls_RMS_Transfers With {.RecordID = typBox.ID, .OldWarehouseID = 2, .NewWarehouseID = 3, .OldLocationID = 5, .NewLocationID = 9,
             .TransferDate = Today, .Status = eRMS_TransferStatus.PickTransfer, .CurStatusID = typBox.CurStatusID, .PrevStatusID = typBox.CurStatusID}

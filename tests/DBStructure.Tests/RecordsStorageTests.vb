@@ -4,7 +4,6 @@ Public Class RecordsStorageTests
     <Fact>
     Public Sub AnAddedRecordIsNumberedFoundByItsNumberAndEachSaveIsLogged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typRecord As New cls_RMS_Records With {.Title = "Lease 2019", .Subject = "Leases", .WarehouseID = 2, .LocationID = 5, .Description = "Signed lease"}
         typRecord.Contents = {New cls_RMS_Contents With {.Description = "Original lease", .Quantity = 1, .Active = 1}}
         typRecord.Actions = {New cls_RMS_Actions With {.ActionID = 7, .ScheduledDate = Today.AddYears(7), .Comments = "Destroy"}}
@@ -53,7 +52,6 @@ Public Class RecordsStorageTests
     <Fact>
     Public Sub RecordsNestedInEachOtherKnowTheirLevelsAndDescendants()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typBox As New cls_RMS_Records With {.Title = "Box 1"}
         Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
         Dim typFile As New cls_RMS_Records With {.Title = "File A", .ParentID = typBox.ID}
@@ -78,7 +76,6 @@ Public Class RecordsStorageTests
     <Fact>
     Public Sub ACompletedMoveOfABoxMovesTheFilesStoredWithItToo()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim lInStorageID As Long = clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.InStorage, typConnection)
         Dim typBox As New cls_RMS_Records With {.Title = "Box 1", .WarehouseID = 2, .LocationID = 5, .CurStatusID = lInStorageID}
         Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
@@ -98,7 +95,6 @@ Public Class RecordsStorageTests
     <Fact>
     Public Sub ReservingABoxReservesTheFilesInItAndAnOverlappingRequestClashesWithThem()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typBox As New cls_RMS_Records With {.Title = "Box 1"}
         Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
         Dim typFile As New cls_RMS_Records With {.Title = "File A", .ParentID = typBox.ID}
@@ -130,7 +126,6 @@ Public Class RecordsStorageTests
     <Fact>
     Public Sub PickingAReservedBoxQueuesItAndItsFilesAndCompletingOrCancellingSetsTheirStatus()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim lInStorageID As Long = clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.InStorage, typConnection)
         Dim typBox As New cls_RMS_Records With {.Title = "Box 1", .WarehouseID = 2, .LocationID = 5, .CurStatusID = lInStorageID}
         Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))

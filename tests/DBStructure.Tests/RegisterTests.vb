@@ -21,7 +21,6 @@ Public Class RegisterTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "WELNEVIK_REGISTER_STATUS", "CANCELLED", eWELNEVIKRegisterStatus.Cancelled)
-        TestDatabase.AddAutoNumber(typConnection, "WELNEVIK_REGISTER", "WELNEVIKRegisterHeader", "RegisterNo", "W")
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [FlagField3]) VALUES ('INV001', 0)"))
         Dim lInvoiceID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [SubTotal], [ExtraCharges], [Tax], [Total]) VALUES ('CN000001', @InvoiceID, 100, 15, 11.5, 126.5)", New Hashtable From {{"@InvoiceID", lInvoiceID}}))

@@ -22,11 +22,10 @@ Public Class SalesDespatchTests
     End Function
 
     ''' <summary>
-    ''' Sales order numbering and statuses, product WIDGET with its carton of 12 in warehouse 4, and bin A01 of that warehouse
+    ''' Sales order statuses, product WIDGET with its carton of 12 in warehouse 4, and bin A01 of that warehouse
     ''' holding decBinQty of it; returns the product's ID and gives the bin batch's ID.
     ''' </summary>
     Friend Shared Function SeedStockInBin(ByVal typConnection As clsConnectionVars, ByVal decBinQty As Decimal, ByRef lCartonID As Long, ByRef lBatchBinID As Long) As Long
-        TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
         For Each eStatus In {eSalesOrdPhysicalStatus.Entered, eSalesOrdPhysicalStatus.PickJobGenerated, eSalesOrdPhysicalStatus.Picked, eSalesOrdPhysicalStatus.Despatched}
             TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eStatus.ToString(), CInt(eStatus))
         Next

@@ -2,7 +2,7 @@
 Public Class SalesOrderTests
 
     ''' <summary>
-    ''' A connection with automatic geocoding off, sales order numbering, the Entered status, the sales order record lock type, a
+    ''' A connection with automatic geocoding off, the Entered status, the sales order record lock type, a
     ''' user, and product 31 in warehouse 4 (500 on hand) with its carton of 12 (returns the carton's ProdAltUOM ID).
     ''' </summary>
     Friend Shared Function ConnectWithStock(ByRef lCartonID As Long, ByRef lEnteredID As Long) As clsConnectionVars
@@ -11,7 +11,6 @@ Public Class SalesOrderTests
             Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
             Assert.True(.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
                                  New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}))
-            TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
             lEnteredID = TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Entered", eSalesOrdPhysicalStatus.Entered)
             Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
             TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "SALES_ORDER", eRecordLockType.SalesOrder)

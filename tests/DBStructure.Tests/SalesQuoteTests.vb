@@ -29,7 +29,6 @@ Public Class SalesQuoteTests
     <Fact>
     Public Sub QuoteIsNumberedAndReadBackWithItsLinesAndCharges()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
         Dim typQuote As cls_SalesOrder = NewOrder(AddStockedProduct(typConnection))
 
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
@@ -52,7 +51,6 @@ Public Class SalesQuoteTests
     <Fact>
     Public Sub TemplateIsNumberedAndReadBackWithItsLinesAndCharges()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_TEMPLATE", "SalesOrder_Template", "OrderNo", "ST")
         Dim typTemplate As cls_SalesOrder = NewOrder(AddStockedProduct(typConnection))
 
         Assert.Equal("ST0001", clsSalesOrder_Template.InsertSalesOrder(typTemplate, typConnection))

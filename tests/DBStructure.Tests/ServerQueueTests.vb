@@ -32,7 +32,6 @@ Public Class ServerQueueTests
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
         Insert(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
                New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}})
-        TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER", "CustomerOrder", "OrderNo", "CO")
         For Each eStatus As eCustOrdPhysicalStatus In {eCustOrdPhysicalStatus.Entered, eCustOrdPhysicalStatus.PickJobGenerated, eCustOrdPhysicalStatus.PartPicked, eCustOrdPhysicalStatus.Picked,
                                                        eCustOrdPhysicalStatus.Despatched, eCustOrdPhysicalStatus.Delivered, eCustOrdPhysicalStatus.Cancelled}
             TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eStatus.ToString(), CInt(eStatus))
@@ -262,7 +261,6 @@ Public Class ServerQueueTests
         Dim lOrderID As Long = -5
         Dim lLineID As Long = 0
         If Not bNew Then
-            TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
             Dim typOrder As New cls_StockOrder With {.PrincipalID = 3, .WarehouseID = 4, .OrderDate = Today, .StatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Entered, ManageParameters.ReturnTypes.NumField1, False)}
             typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = 31, .ProductUOMID = lCartonID, .QtyOrdered = 4}}
             Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))

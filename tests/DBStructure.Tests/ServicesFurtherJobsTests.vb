@@ -162,7 +162,6 @@ Public Class ServicesFurtherJobsTests
     <Fact>
     Public Sub ASupportIncidentsDetailIsKeptWithItsNoteAndEditedWithIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'SUPPORT_NOTES', 'Support notes', 'Support_Notes', 'TxnNo', 'SN', 5, 1, 1)")
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Damaged goods", .TxnDate = #2026-06-01#, .TxnTime = #2026-06-01 10:00:00#, .SupportLines = {}}
         typNote.IncidentDetail = New cls_SupportIncidentDetail With {.ProductID = 12, .BatchSerial = "B-77", .IncidentNumber = "INC-1", .Notes = "Crushed carton", .UseByDate = #2026-09-30#}
         Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
@@ -199,7 +198,6 @@ Public Class ServicesFurtherJobsTests
     <Fact>
     Public Sub ASupportNotesRemindersAndHandOffsAreMarkedOnIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'SUPPORT_NOTES', 'Support notes', 'Support_Notes', 'TxnNo', 'SN', 5, 1, 1)")
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Slow screens", .TxnDate = #2026-06-01#, .TxnTime = #2026-06-01 10:00:00#, .SupportLines = {}}
         Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
         Assert.Equal("SN00001", clsSupport_Notes.GetSupportNo(typNote.ID, typConnection))
@@ -308,7 +306,6 @@ Public Class ServicesFurtherJobsTests
     <Fact>
     Public Sub AnOrderMarkedForReallocationHasItsStockReallocatedOnce()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
-        CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
         Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))

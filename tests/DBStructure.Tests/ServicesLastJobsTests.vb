@@ -203,7 +203,6 @@ Public Class ServicesLastJobsTests
         Dim lPrincipalID As Long = Add(typConnection, "INSERT INTO [WMS_Principal] ([CustomerID]) VALUES (@p0)", lDebtorID)
         ' The order, saved as the program saves it, and its print format.
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         For Each kvp In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Stock order %OrderNo%</LABEL></HEADER>"}),
                          ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}
             Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('STOCK_ORDER_PRINT_FORMAT', @p0, @p0, @p1, 10, GETDATE())", kvp(0), kvp(1))
@@ -235,7 +234,6 @@ Public Class ServicesLastJobsTests
         Dim lGroupID As Long = EmailJobsTests.AddEnumParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "TRANSPORT", 0)
         Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'CONSIGNMENT_IN_TRANSIT_ALERT', @p1)", lGroupID, clsYesNoVar.Yes(typConnection))
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test")
-        TransportTests.SeedConsignmentNumbering(typConnection)
         Dim lstConsignmentIDs As New List(Of Long)
         For Each sReceiver In {"goods-in@receiver.test", "yard@other.test"}
             Dim lReceiverID As Long = Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES (@p0, @p0)", sReceiver)

@@ -186,7 +186,6 @@ Public Class ServicesLaterJobsTests
         ' The order, saved as the program saves it, and its print format: a page with its header, one row a line, and its footer.
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"},
                                                                           .OperationAddress = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}}, typConnection))
-        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_ORDER", "PurchaseOrder", "OrderNo", "PO")
         Dim lProductID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')")
         Dim lUOMID As Long = TestDatabase.AddParam(typConnection, "UOM", "CTN", 0)
         Add(typConnection, "INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@p0, @p1, 12)", lProductID, lUOMID)

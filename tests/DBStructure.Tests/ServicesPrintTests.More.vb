@@ -44,7 +44,6 @@ Partial Public Class ServicesPrintTests
     Public Sub ASalesQuoteIsPreviewedWithItsLines()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D012', 'Harbour Traders')"))
         Dim lDebtorID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
@@ -73,7 +72,6 @@ Partial Public Class ServicesPrintTests
     <Fact>
     Public Sub APurchaseRequestIsPreviewedWithItsLinesAndMarkedPrinted()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
-        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_REQUEST", "PurchaseRequest", "RequestNo", "PR")
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True,
                                                         .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}

@@ -61,7 +61,6 @@ Partial Public Class ServicesPrintTests
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
         Dim lCheque As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "CHQ", ePaymentType.Cheque_Manual)
         Dim lCash As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "CASH", ePaymentType.Cash)
-        TestDatabase.AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_BankAccount] ([Code], [BSBNo], [AccountNo], [AccountName]) VALUES ('CBA', '062-000', '1234 5678', 'Acme Operating')"))
         Dim lAccountID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
@@ -291,7 +290,6 @@ Partial Public Class ServicesPrintTests
     Public Sub APurchaseOrderIsPreviewedWithItsLinesAndMarkedPrinted()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_ORDER", "PurchaseOrder", "OrderNo", "PO")
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
         Dim lProductID As Long = dbc.Identity
         Dim lUOMID As Long = TestDatabase.AddParam(typConnection, "UOM", "CTN", 0)
@@ -432,7 +430,6 @@ Partial Public Class ServicesPrintTests
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code]) VALUES ('WIP1')"))
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [WIPBinLocationID]) VALUES ('MAIN', @BinID)", New Hashtable From {{"@BinID", dbc.Identity}}))
         Dim lWarehouseID As Long = dbc.Identity
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)),
                                                    .UOMID = CLng(dbc.GetDataTable("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lPaint).Rows(0)(0)),
                                                    .WarehouseID = lWarehouseID, .ScheduledDate = #1/6/2027#, .ScheduledEndDate = #1/6/2027 4:00:00 PM#, .EnteredDate = #1/5/2027#, .BatchProcLines = {}}

@@ -263,7 +263,6 @@ Public Class ServicesRestTests
     <Fact>
     Public Sub ServiceChargeIsNumberedAndSavedWithItsLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "SERVICE_CHARGE", "WMS_ServiceCharge", "ServiceChargeNo", "SC")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D001', 'Acme Stores')"))
         Dim lDebtorID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [Debtor] WHERE [DebtorNo] = 'D001'").Rows(0)(0))
         Dim typCharge As New cls_WMS_ServiceCharge With {.DebtorID = lDebtorID, .WarehouseID = 1, .ChargeDate = #2026-05-04#, .CustomerReference = "PO-77", .SubTotal = 150D, .Tax = 15, .ChargeTotal = 165D}

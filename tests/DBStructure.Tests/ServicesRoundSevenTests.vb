@@ -7,7 +7,6 @@ Public Class ServicesRoundSevenTests
     <Fact>
     Public Sub APickupInTransitAlertIsSentWithTheConsignmentPrintedIntoItsAttachment()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
-        TransportTests.SeedConsignmentNumbering(typConnection)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders",
             .ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))

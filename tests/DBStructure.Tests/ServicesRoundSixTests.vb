@@ -51,7 +51,6 @@ Public Class ServicesRoundSixTests
 
     ''' <summary>A consignment for the debtor from the sender, saved and numbered through the class's own call; returns it.</summary>
     Private Shared Function AddConsignment(typConnection As clsConnectionVars, lDebtorID As Long, lSenderID As Long) As cls_TMS_Consignment
-        TransportTests.SeedConsignmentNumbering(typConnection)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .SenderID = lSenderID, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders",
             .SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}, .ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"},
             .ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}}
@@ -80,7 +79,6 @@ Public Class ServicesRoundSixTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.SalesOrder_Quote, EnumEmailLogDetailRunType.SalesOrder_Quote)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SalesOrderQuote, "MAILMERGE_SALES_QUOTE", "Quote <<QUOTENO>>", "Quote_<<QUOTENO>>")
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "buyer@acme.test")
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
         AddPrintFormat(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %OrderNo% %CustomerName%</LABEL>", "DocumentFooter", "</REPORT>")
         Dim typQuote As New cls_SalesOrder With {.OrderDate = #7/1/2026#, .CustomerID = lDebtorID, .CustomerReference = "RFQ-12", .WarehouseID = 4, .SalesOrderLines = {}, .SalesOrderExtraCharges = {},
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
@@ -265,7 +263,6 @@ Public Class ServicesRoundSixTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesQuote, EnumEmailLogDetailRunType.ProFormaInvoice_SalesQuote)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesQuote, "MAILMERGE_SALES_QUOTE", "Pro forma invoice <<ORDERNO>>", "PF_<<DOCUMENTNO>>")
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
         AddPrintFormat(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL>", "DocumentFooter", "</REPORT>")
         Dim typQuote As New cls_SalesOrder With {.OrderDate = #7/1/2026#, .CustomerID = lDebtorID, .WarehouseID = 4, .SalesOrderLines = {}, .SalesOrderExtraCharges = {},
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}

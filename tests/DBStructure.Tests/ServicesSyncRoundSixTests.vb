@@ -37,8 +37,6 @@ Public Class ServicesSyncRoundSixTests
     Public Sub ASyncedCashReceiptIsPostedToTheServersLedgerOnceByItsHeaderOrItsLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The parameters in the order the receivables tests add them: clsCashReceipt keeps their IDs for the process.
-        AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
         Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)

@@ -138,7 +138,6 @@ Public Class ServicesTests
     Public Sub SupportNoteIsNumberedAndSavedWithItsLinesTaskAndStatusHistory()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'SUPPORT_NOTES', 'Support notes', 'Support_Notes', 'TxnNo', 'SN', 5, 1, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'OPEN', 'Open', 0, 1), ('SUPPORT_STATUS', 'RECV', 'Received', 1, 1)"))
         clsSupport_StatusVariables.LoadData(typConnection)
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .Detail = "The label printer stopped.",
@@ -199,7 +198,6 @@ Public Class ServicesTests
     Public Sub ClosingARecurringCrmNoteOpensTheNextOne()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'CRM_NOTES', 'CRM notes', 'CRM_Notes', 'TxnNo', 'CN', 4, 1, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CRM_STATUS', 'OPEN', 'Open', 0, 1), ('CRM_STATUS', 'CLOSED', 'Closed', 1, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('INTERVAL', 'WEEK', 'Weeks', 2, 1)"))
         Dim lWeeksID As Long = dbc.Identity

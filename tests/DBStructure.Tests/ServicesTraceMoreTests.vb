@@ -69,7 +69,6 @@ Public Class ServicesTraceMoreTests
     Public Sub ASupportTaskGivenANewFollowUpDateIsSavedWithItsNoteAndItsRemindersRestart()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today, .TxnTime = Today, .SupportLines = {}}
         typNote.SupportTasks.Add(0, New cls_SupportTask With {.Detail = "Replace the cable", .FollowUpDate = Today.AddDays(-1)})
         Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
@@ -95,7 +94,6 @@ Public Class ServicesTraceMoreTests
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
-        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
         EmailJobsTests.AddEnumParam(typConnection, "SUPPORT_STATUS", "OPEN", 0)
         clsSupport_StatusVariables.LoadData(typConnection)
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},

@@ -229,7 +229,6 @@ Public Class SharedClassJobsTests
     <Fact>
     Public Sub APutAwaysProductLinesAreSavedWithItAndListed()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_PUTAWAY', 'Putaway', 'WMS_PutAway', 'PutAwayNo', 'PA', '', 4, 1)")
         Dim lBoltID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('BOLT', 'Bolt')")
         Dim lNutID As Long = Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('NUT', 'Nut')")
         Dim typPutAway As New cls_WMS_PutAway With {.WarehouseID = 1, .PutAwayDate = Today}

@@ -227,7 +227,6 @@ Partial Public Class SharedClassLaterJobsTests
     <Fact>
     Public Sub ACancelledPutAwayGivesBackTheStockItHeldAndCannotBeCancelledTwice()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_PUTAWAY', 'Putaway', 'WMS_PutAway', 'PutAwayNo', 'PA', '', 4, 1)")
         Dim lProductID As Long
         Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
         Dim lReceiptBinID As Long = Add(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'RCV', 'Receiving')")

@@ -320,7 +320,6 @@ Partial Public Class SharedClassLaterJobsTests
     <Fact>
     Public Sub ACycleCountIsChangedLosesAProductAndIsCancelled()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CYCLE_COUNT_NUMBER", "WMS_CycleCountHeader", "CountNumber", "CC")
         Dim typCount As New cls_WMS_CycleCountHeader With {.CountDate = #3/2/2026#, .WarehouseID = 2, .Active = DBConnector.YesNoType.Yes}
         typCount.CycleCountLines.Add(New cls_WMS_CycleCountLine With {.ProductID = 7})
         typCount.CycleCountLines.Add(New cls_WMS_CycleCountLine With {.ProductID = 8})

@@ -165,7 +165,6 @@ Public Class SharedClassRoundSixTests
     <Fact>
     Public Sub ACycleCountGenerationStoppedAtItsFirstStatusMakesNoCount()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CYCLE_COUNT_NUMBER", "WMS_CycleCountHeader", "CountNumber", "CC")
         Dim lWarehouseID As Long = Add(typConnection, "INSERT INTO [WMS_Warehouse] ([Code], [Description], [UseCycleCounting]) VALUES ('WH7', 'Cycled warehouse', 1)")
         Dim lPrincipalID As Long = Add(typConnection, "INSERT INTO [WMS_Principal] ([CycleCountLength], [UseCycleCounting]) VALUES (6, 1)")
         Dim typCategory As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .MinCounts = 12, .PrincipalID = lPrincipalID}

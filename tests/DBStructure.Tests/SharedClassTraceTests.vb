@@ -41,7 +41,6 @@ Public Class SharedClassTraceTests
     <Fact>
     Public Sub APurchaseRequestLinesRequiredDateIsPrintedAsAShortDate()
         Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
-        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_REQUEST", "PurchaseRequest", "RequestNo", "PR")
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves", .QtyRequested = 12, .RequiredDate = New Date(2026, 5, 18)}}
         Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))

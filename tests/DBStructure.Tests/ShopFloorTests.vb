@@ -141,7 +141,6 @@ Public Class ShopFloorTests
     Public Sub BatchCardKeepsTheOverCompletionsAllowedOnIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim lProducts(1) As Long
         For i As Integer = 0 To 1
             Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", {"PAINT", "RESIN"}(i)}}))

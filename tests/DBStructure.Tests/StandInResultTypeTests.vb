@@ -12,7 +12,6 @@ Public Class StandInResultTypeTests
         Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
         Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
         TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
-        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
         ' 1 March: work from 18:00 to midnight, saved as the driver's diary.
         Dim typDiary As New cls_TMS_WorkDiary With {.DriverID = lDriverID, .DiaryDate = #2026-03-01#, .TimeZoneID = lTimeZoneID}
@@ -56,7 +55,6 @@ Public Class StandInResultTypeTests
         ' CEILING(WMS_ProdWH.MinOrderQty / ProdAltUOM.ConversionQty) over DECIMAL columns: 30 of stock in cartons of 12
         ' is 2.5 cartons, 3 rounded up (SQLite divided 30 by 12 as integers, 2).
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        PurchasingTests.SeedOrderNumbering(typConnection)
         Dim lProductID As Long
         Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = PurchasingTests.NewOrder(typConnection, lProductID, lUOMID)
@@ -104,7 +102,6 @@ Public Class StandInResultTypeTests
         ' ISNULL((SELECT SUM(SOHQty) ...), 0) AS StockSOHQty: 0 on the first line (no stock) and 30 on the second; the
         ' column holds the second's 30 / 12 = 2.5 cartons (SQLite typed it by the first row's 0, a whole number: 2).
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
-        CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
         Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (3, 32, 4, 30)"))

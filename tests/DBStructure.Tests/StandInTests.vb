@@ -170,7 +170,6 @@ Public Class StandInTests
         ' The number comes from a cloned connection that writes and commits inside the job's own transaction.
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        AddAutoNumber(typConnection, "COMMON_NUMBER", "CommonNumber", "DocNumber", "J")
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('MFG_JOB_STATUS', 'SCHEDULED', 'SCHEDULED', @Value, 1)", New Hashtable From {{"@Value", CInt(ICS_Enums.MFG_JOB_STATUS.Scheduled)}}))
         Dim lStatusID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('FRAME', 'FRAME')"))

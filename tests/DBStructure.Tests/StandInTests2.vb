@@ -138,7 +138,6 @@ Public Class StandInTests2
         ' GetSQL_TMS_ConsignmentLine: CONVERT(VARCHAR(100), [DGWeightValue]) + [DGWeightType]; the column is DECIMAL(18,4),
         ' which SQL Server writes with its four places.
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT", "TMS_Consignment", "Consignment_Number", "CN")
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #3/2/2026#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders"}
         typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
         typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}

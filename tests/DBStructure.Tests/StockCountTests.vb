@@ -127,11 +127,10 @@ Public Class StockCountTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>Seeds PALLET_LOAD numbering (PL and 5 digits) and the PALLET_LOAD_STATUS rows 1 and 2. Returns {status 1, status 2} IDs.</summary>
+    ''' <summary>Seeds the PALLET_LOAD_STATUS rows 1 and 2. Returns {status 1, status 2} IDs.</summary>
     Private Shared Function SeedPalletLoadParams(typConnection As clsConnectionVars) As Long()
         Dim lStatus(1) As Long
         With typConnection.dbcConnector
-            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'PALLET_LOAD', 'Pallet loads', 'WMS_PalletLoad', 'LoadNo', 'PL', '', 5, 1)"))
             For nStatus As Integer = 0 To 1
                 Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PALLET_LOAD_STATUS', @Code, @Code, @Num)", New Hashtable From {{"@Code", {"ENTERED", "DESPATCHED"}(nStatus)}, {"@Num", nStatus + 1}}))
                 lStatus(nStatus) = .Identity
@@ -178,7 +177,6 @@ Public Class StockCountTests
     <Fact>
     Public Sub ACycleCountIsNumberedTakesEachProductOnceAndGoesInactiveWhenEmptied()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CYCLE_COUNT_NUMBER", "WMS_CycleCountHeader", "CountNumber", "CC")
         Dim typCount As New cls_WMS_CycleCountHeader With {.CountDate = Today, .WarehouseID = 2}
         typCount.CycleCountLines.Add(New cls_WMS_CycleCountLine With {.ProductID = 7})
 
@@ -264,7 +262,6 @@ Public Class StockCountTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dicStatus = SeedStatuses(typConnection)
         Dim lIDs() As Long = SeedTenToCount(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
         Dim typStocktake As New cls_Stocktake With {.Description = "Full count", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .IsFullWarehouseStocktake = DBConnector.YesNoType.Yes, .DateCreated = Now}
 
         Assert.False(clsStocktake.StocktakeConflictExist(typStocktake, False, typConnection))
@@ -310,7 +307,6 @@ Public Class StockCountTests
     <Fact>
     Public Sub CycleCountGenerationCountsAPrincipalsStockedProductOnACountingDay()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CYCLE_COUNT_NUMBER", "WMS_CycleCountHeader", "CountNumber", "CC")
         Dim typCategory As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .MinCounts = 12}
         Dim lIDs(2) As Long
         With typConnection.dbcConnector
@@ -392,7 +388,6 @@ Public Class StockCountTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dicStatus = SeedStatuses(typConnection)
         Dim lIDs() As Long = SeedTenToCount(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
         Dim typStocktake As New cls_Stocktake With {.Description = "Full count", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .IsFullWarehouseStocktake = DBConnector.YesNoType.Yes, .DateCreated = Now}
         Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
         Assert.True(clsStocktake.WarehousePrincipal_InStockTake(lIDs(0), 0, typConnection))

@@ -30,7 +30,6 @@ Public Class StockTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenUngraded(typConnection)
         Dim lSecondsID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GRADE", "SECONDS", 2)
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_REGRADE", "StockRegrade", "RegradeNo", "RG")
         Dim typRegrade As New cls_StockRegrade With {.RegradeDate = Today, .WarehouseID = lIDs(0), .Notes = "Bruised"}
         typRegrade.StockRegradeLines.Add(New cls_StockRegradeLine With {.LineNumber = 1, .ProductID = lIDs(2), .BinLocationID = lIDs(1), .SOHQty = 10,
             .SOHRegradeQty = 4, .NewGradeID = lSecondsID, ._WMS_WBatchBinID = lIDs(3), ._WMS_SOHQty = 10, ._SaveLine = True})
@@ -50,7 +49,6 @@ Public Class StockTests
     Public Sub ARegradeOfStockThatChangedSinceItWasReadSavesNoLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenUngraded(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_REGRADE", "StockRegrade", "RegradeNo", "RG")
         Dim typRegrade As New cls_StockRegrade With {.RegradeDate = Today, .WarehouseID = lIDs(0)}
         typRegrade.StockRegradeLines.Add(New cls_StockRegradeLine With {.ProductID = lIDs(2), .BinLocationID = lIDs(1), .SOHRegradeQty = 4, .NewGradeID = 9,
             ._WMS_WBatchBinID = lIDs(3), ._WMS_SOHQty = 12, ._SaveLine = True})
@@ -67,7 +65,6 @@ Public Class StockTests
     <Fact>
     Public Sub AReOrderRunIsNumberedWithItsLinesWarehousesAndDocuments()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_REORDER", "StockReOrder", "StockReOrderNo", "RO")
         Dim typReOrder As New cls_StockReOrder With {.Description = "Weekly top-up", .WarehouseID = 2, .SupplierID = 6}
         typReOrder.StockReOrderLines = {New cls_StockReOrderLine With {.ProductID = 7, .OrderQty = 24, .SupplierID = 6, .WarehouseID = 2}}
         typReOrder.Warehouses.Add(New cls_StockReOrderWarehouse With {.WarehouseID = 2})
@@ -151,7 +148,6 @@ Public Class StockTests
     <Fact>
     Public Sub AStorageChargeIsNumberedKeepsItsDaysAndSummaryAndSetsThePrincipalsLastChargeDate()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "STORAGE_CHARGE", "WMS_StorageCharge", "StorageChargeNo", "STC")
         Dim typCharge As New cls_WMS_StorageCharge With {.PrincipalID = 3, .WarehouseID = 2, .StartDate = New Date(2024, 3, 1), .EndDate = New Date(2024, 3, 31), .ChargeTotal = 93}
         typCharge.StorageChargeDetail.Add(New cls_WMS_StorageChargeDetail With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .BinLocationID = 5, .ProductID = 7, .Qty = 1, .ChargeQty = 1, .ChargeRate = 3})
         typCharge.StorageChargeSummary.Add(New cls_WMS_StorageChargeSummary With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .NumBins = 1, .ChargeQty = 31, .ChargeRate = 3, .ChargeTotal = 93})
@@ -174,7 +170,6 @@ Public Class StockTests
         For nStatus As Integer = 1 To 4
             lFinStatus(nStatus) = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", nStatus)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "WMS_CONSOL_CHARGE", "WMS_ConsolCharge", "ChargeNo", "CH")
         Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
         Dim lOrderID As Long
         With typConnection.dbcConnector
@@ -235,7 +230,6 @@ Public Class StockTests
     Public Sub AStockOrderKeepsItsExtraChargesAndItsImportExceptionsUntilCleared()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenUngraded(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today, .StockOrderLines = {}}
         typOrder.StockOrderExtraCharges = {New cls_StockOrderExtraCharges With {.ChargeID = 4, .ChargeQuantity = 2, .ChargeRate = 15, .ChargeTotal = 30, .Comment = "Unloading"}}
         typOrder.StockOrderImportExceptions.Add(New cls_StockOrderImportException With {.RawDataLine = "APPLE,x", .ErrorMessage = "Bad quantity", .FileName = "in.csv", .LogWhen = Today})

@@ -4,7 +4,6 @@ Public Class SubledgerJournalTests
     <Fact>
     Public Sub CreditorJournalIsNumberedSavedWithItsDistributionAndCancelledFromEnteredOnly()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "CREDITOR_JOURNAL", "FMS_CreditorJournal", "JournalNo", "CJ")
         Dim lEnteredID As Long = clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
         Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
@@ -32,7 +31,6 @@ Public Class SubledgerJournalTests
     <Fact>
     Public Sub DebtorJournalIsNumberedAndSavedWithItsDistribution()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "DEBTOR_JOURNAL", "FMS_DebtorJournal", "JournalNo", "DJ")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D001', 'Acme Stores')"))
         Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
         Dim typJournal As New cls_FMS_DebtorJournal With {.DebtorID = lDebtorID, .Amount = 15, .JournalDate = #3/18/2026#, .DueDate = #4/17/2026#,

@@ -97,7 +97,6 @@ Public Class SupportJobsTests
     Public Sub ASupportNotesFollowUpsAreKeptAsItsHistoryWhenTheyChange()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
-        TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'OPEN', 'Open', 0, 1)"))
         clsSupport_StatusVariables.LoadData(typConnection)
         Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee'), ('BOB', 'Bob Stone')"))
@@ -197,7 +196,6 @@ Public Class SupportJobsTests
     <Fact>
     Public Sub APendingMailRunIsNumberedAndFoundByItsNumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Dim lRunTypeID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
         Dim lPendingID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         Dim typHeader As New cls_EmailLogHeader With {.RunningTypeID = lRunTypeID, .StatusID = lPendingID, .EmailAndExportType = EnumEmailAndExportType.Invoice}

@@ -41,7 +41,6 @@ Public Class TaxTests
     Public Sub ManualBASEntryIsNumberedAndWritesItsBASDetail()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typYear As cls_FMS_BAS_Year = AddBASQuarter(typConnection)
-        AddAutoNumber(typConnection, "MANUAL_BAS", "FMS_BAS_ManualEntry", "BASNo", "MB")
         Dim lG11ID As Long = clsBASCategory.GetBASCategoryID(eBASCategories.G11, typConnection)
         Dim lManualDocID As Long = clsParamVar.GetClass(typConnection, "BAS_DOCUMENT_TYPE", ManageParameters.ReturnTypes.Code, "MANUAL").ID
         Dim typEntry As New cls_FMS_BAS_ManualEntry With {.BASPeriodID = typYear.BAS_Calendar(2).ID, .BASCategoryID = lG11ID, .DocTypeID = lManualDocID,
@@ -65,7 +64,6 @@ Public Class TaxTests
     <Fact>
     Public Sub WithholdingTaxFormIsNumberedFoundByItsPaymentAndDeletedWithIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "WITHHOLDINGTAXFORM", "FMS_WithholdingTaxForm", "WTFormNumber", "WT")
         Dim typForm As New cls_FMS_WithholdingTaxForm With {.RefType = eWTReferenceType.Creditor_Payment, .RefID = 41, .TaxID = "0105551234567", .CompBranch = "00000", ._AutoWTFormNumber = DBConnector.YesNoType.Yes}
 
         Assert.True(clsWithholdingTaxForm.InsertFMS_WithholdingTaxForm(typForm, typConnection), typConnection.chlHandler.GetMessageHistory())
@@ -86,7 +84,6 @@ Public Class TaxTests
     <Fact>
     Public Sub ManualTaxEntryIsNumberedWithATaxDetailForItsTaxedAndItsTaxFreePart()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAutoNumber(typConnection, "MANUAL_TAX", "ThaiTax_ManualEntry", "ManualTaxNo", "MT")
         Dim typEntry As New cls_ThaiTax_ManualEntry With {.GLPeriodID = 3, .TaxCategory = 1, .TaxCodeID = 11, .GrossAmount = 107, .NetAmount = 100, .TaxAmount = 7, .Percentage = 7,
             .TaxFreeAmount = 20, .TaxFreeCodeID = 12, .DocTypeID = 5, .DocNo = "TAX-31", .DocDate = #3/14/2026#, .RefCode = "C001", .RefName = "Bolt Supplies", .Description = "Import duty", .UserID = 3, .LastUpdated = #3/14/2026 10:00:00 AM#}
 
@@ -110,7 +107,6 @@ Public Class TaxTests
     Public Sub PayrollJournalEntersItsWagesInTheBASAndCancellingTakesThemOut()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typYear As cls_FMS_BAS_Year = AddBASQuarter(typConnection)
-        AddAutoNumber(typConnection, "MANUAL_BAS", "FMS_BAS_ManualEntry", "BASNo", "MB")
         Dim lProfitAndLossID As Long = AddParam(typConnection, "ACCOUNT_TYPE", "PL", 2)
         Dim lWagesID As Long = LedgerTests.AddGLAccount(typConnection, "6500", lProfitAndLossID)
         Dim lBankID As Long = LedgerTests.AddGLAccount(typConnection, "1000", lProfitAndLossID)

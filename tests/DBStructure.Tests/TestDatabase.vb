@@ -109,10 +109,4 @@ Public Module TestDatabase
         Return typConnection.dbcConnector.Identity()
     End Function
 
-    ''' <summary>The AUTO_NUMBER parameter that numbers a document: table, column, prefix, 4 digits, starting at 1.</summary>
-    Public Sub AddAutoNumber(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal sTable As String, ByVal sField As String, ByVal sPrefix As String)
-        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Table", sTable}, {"@Field", sField}, {"@Prefix", sPrefix}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', @Code, @Code, @Table, @Field, @Prefix, '', 4, 1)", colParameters))
-    End Sub
-
 End Module

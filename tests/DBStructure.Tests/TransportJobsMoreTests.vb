@@ -111,13 +111,12 @@ Public Class TransportJobsMoreTests
     <Fact>
     Public Sub WebUserIsQueuedAnEmailWhenTheirConsignmentsNumberChanges()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        ' The e-mail queue's statuses, run types and numbering.
+        ' The e-mail queue's statuses and run types.
         TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         Dim lCreatedID As Long = TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
         Add(typConnection, "UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @p0", lCreatedID)
         TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "CONSIGNMENT", EnumEmailLogRunType.Consignment)
         TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "CONNOTE", EnumEmailLogDetailRunType.ConsignmentNote)
-        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         ' Web user Jo sees prices, Kim does not; both have an address.
         Dim sUser As String = "INSERT INTO [WebUser] ([UserName], [DisplayName], [Active], [HidePricing]) VALUES (@p0, @p0, 1, @p1)"
         Dim sEmail As String = "INSERT INTO [Email] ([EmailTypeID], [ReferenceID], [ReferenceType], [EmailAddress], [IsDefault]) VALUES (0, @p0, @p1, @p2, 1)"

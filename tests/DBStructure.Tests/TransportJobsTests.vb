@@ -186,8 +186,6 @@ Public Class TransportJobsTests
     <Fact>
     Public Sub TemplateKeepsItsExtraChargesAndPassesThemToTheDaysConsignment()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT_TEMPLATE", "TMS_ConsignmentTemplate", "Consignment_Number", "T")
-        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT", "TMS_Consignment", "Consignment_Number", "CN")
         Dim typCharge As New cls_ExtraCharge With {.Code = "TAIL", .Description = "Tail lift", .GLAccountID = 41}
         Assert.True(clsExtraCharge.InsertExtraCharge(typCharge, typConnection))
         Dim typTemplate As New cls_TMS_ConsignmentTemplate With {.Code = "WEEKLY", .Description = "Weekly delivery", .ReceiverName = "Bolt Traders"}
@@ -201,7 +199,7 @@ Public Class TransportJobsTests
 
         Assert.Equal(1L, clsConsignmentTemplate.CreateConsignment(New List(Of Long) From {typTemplate.ID}, #3/16/2026#, typConnection))
 
-        Dim typMade As cls_TMS_Consignment = clsConsignment.GetConsignment(clsConsignment.FindFirstConsignment("CN0001", typConnection), typConnection)
+        Dim typMade As cls_TMS_Consignment = clsConsignment.GetConsignment(clsConsignment.FindFirstConsignment("CN000001", typConnection), typConnection)
         clsConsignmentExtraCharge.GetConsignmentExtraCharges(typMade, typConnection)
         Dim typMadeCharge As cls_TMS_ConsignmentExtraCharges = Assert.Single(typMade.ExtraChargeLines)
         Assert.Equal(typCharge.ID, typMadeCharge.ChargeID)
@@ -324,7 +322,6 @@ Public Class TransportJobsTests
     <Fact>
     Public Sub CompanyFatigueRuleIsNumberedAndChanged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "COMPANY_FATIGUE_RULE", "TMS_CompanyFatigueRule", "RuleNo", "C")
         ' The company's own standard-hours rule: at most 11 hours' work in 24, with 8 hours' rest in one block.
         Dim typRule As New cls_TMS_FatigueRule With {.FatigueSchemeID = 3, .TimePeriod = 24, .MaxWork = 11, .MinTotalRest = 8, .MinRestBlockLength = 8}
         Assert.True(clsCompanyFatigueRule.InsertTMS_CompanyFatigueRule(typRule, typConnection))

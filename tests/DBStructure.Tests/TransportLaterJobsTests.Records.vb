@@ -26,7 +26,6 @@ Partial Public Class TransportLaterJobsTests
     <Fact>
     Public Sub DriverPaymentHeaderAndLineAreSavedAndEditedOnTheirOwn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "DRIVER_PAYMT", "TMS_DriverPaymtHeader", "PaymentNo", "DP")
         Assert.True(clsDriverPaymtHeader.InsertDriverPaymtHeader(New cls_TMS_DriverPaymtHeader With {.PaymentDate = #3/6/2026#, .DriverID = 7, .HourlyRate = 30, .TotalAmount = 150, .Notes = "Week 10"}, typConnection))
         Dim typHeader As cls_TMS_DriverPaymtHeader = clsDriverPaymtHeader.GetDriverPaymtHeader(" WHERE [DriverID] = 7", typConnection)
         Assert.True(clsDriverPaymtDetail.InsertDriverPaymtDetail(New cls_TMS_DriverPaymtDetail With {.DriverPaymtHeaderID = typHeader.ID, .WorkingDate = #3/2/2026#, .WorkingHours = 5, .HourlyRate = 30, .LineNotes = "Monday"}, typConnection))
@@ -61,7 +60,6 @@ Partial Public Class TransportLaterJobsTests
     <Fact>
     Public Sub RecordsOfRulesAnswersFieldsItemsAndBatchesAreCorrectedOnTheirOwn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = 1, .TimePeriod = 24, .MaxWork = 12}, typConnection))
         Dim typRule As cls_TMS_FatigueRule = clsFatigueRule.GetTMS_FatigueRule(" WHERE [RuleNo] = 'R0001'", typConnection)
         typRule.MaxWork = 11

@@ -61,7 +61,6 @@ Partial Public Class TransportLaterJobsTests
             Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
             Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
             Dim lReasonID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "MAXWORK", eFatigueReason.OverMaxWorkHours)
-            TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
             Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
             Dim typEdited As New cls_TMS_WorkDiary With {.DriverID = lDriverID, .DiaryDate = #2026-03-02#, .TimeZoneID = lTimeZoneID}
             Assert.True(clsWorkDiary.InsertTMS_WorkDiary(typEdited, typConnection))
@@ -90,7 +89,6 @@ Partial Public Class TransportLaterJobsTests
             Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
             Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
             Dim lReasonID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "MAXWORK", eFatigueReason.OverMaxWorkHours)
-            TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
             Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
             ' The driver's time comes from the home depot.
             Dim lDepotID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name], [TimeZoneID]) VALUES ('BNE', 'Brisbane', @p0)", lTimeZoneID)
@@ -121,7 +119,6 @@ Partial Public Class TransportLaterJobsTests
     <Fact>
     Public Sub CorrectedOdometerReadingConfirmsTheLaterReadingsItNowPrecedesAndMovesTheFleetOn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "FLEET", "Fleet", "FleetNo", "T")
         Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))

@@ -4,7 +4,6 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub SubcontractorPaymentHeaderAndLineAreSavedAndEditedOnTheirOwn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "SUBCONTRACTOR_PAYMENT", "SubcontractorPaymentHeader", "PaymentNo", "SP")
         Dim typHeader As New cls_SubcontractorPaymentHeader With {.PaymentDate = #3/6/2026#, .SubcontractorID = 4, .HourlyRate = 45, .TotalPickupHours = 2, .TotalAmount = 90}
         Assert.True(clsSubcontractorPaymentHeader.InsertSubcontractorPaymentHeader(typHeader, typConnection))
         Dim typRead As cls_SubcontractorPaymentHeader = clsSubcontractorPaymentHeader.GetSubcontractorPaymentHeader(" WHERE [SubcontractorID] = 4", typConnection)
@@ -71,7 +70,6 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub CreditEditedKeepsItsNumberAndTakesItsChangedLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT_CREDIT", "TMS_CNCredit", "ConsignCreditNo", "CC")
         Dim typCharge As New cls_ExtraCharge With {.Code = "FREIGHT", .Description = "Freight", .GLAccountID = 41}
         Assert.True(clsExtraCharge.InsertExtraCharge(typCharge, typConnection))
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')")

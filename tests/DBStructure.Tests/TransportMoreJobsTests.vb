@@ -44,7 +44,6 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub PickupRequestEditedKeepsItsLinesAndBelongsToItsDebtor()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "CN_PICKUP_REQUEST", "TMS_CNPickupRequest", "Consignment_Number", "PR")
         Dim clsRequests As New clsCNPickupRequest(typConnection)
         Dim typRequest As New cls_TMS_Consignment With {.Consignment_Date = #3/10/2026#, .DebtorID = 7, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .PickupDate = #3/11/2026#}
         typRequest.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
@@ -139,7 +138,6 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub ConsignmentIsSplitIntoItsItemsWithTheirOwnTracking()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "CONSIGNMENT", "TMS_Consignment", "Consignment_Number", "CN")
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders"}
         typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
         typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}

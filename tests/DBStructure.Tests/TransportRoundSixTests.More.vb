@@ -53,7 +53,6 @@ Partial Class TransportRoundSixTests
             TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
             TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "ENTERED", eConsignOperStatus.Entered)
             Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
-            TestDatabase.AddAutoNumber(typConnection, "CONSOLIDATED_CONSIGNMENT", "TMS_Consignment", "Consignment_Number", "CC")
             Dim lSenderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES ('HUB', 'Hub Freight')")
             Dim lReceiverID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES ('BOLT', 'Bolt Traders')")
             Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D100', 'Cold Foods')")

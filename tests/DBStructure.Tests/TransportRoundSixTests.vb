@@ -20,7 +20,6 @@ Public Class TransportRoundSixTests
         Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
         Dim lBFMID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
         Assert.True(clsFatigueSetup.Save_TMS_FatigueSetup(New cls_TMS_FatigueSetup With {.StartNightWorkHour = #10:00:00 PM#, .FinishNightWorkHour = #6:00:00 AM#, .StartNightRestHour = #10:00:00 PM#, .FinishNightRestHour = #8:00:00 AM#}, typConnection))
-        TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         typRule.FatigueSchemeID = If(eScheme = eFatigueScheme.STD, lStandardID, lBFMID)
         Assert.True(clsFatigueRule.InsertTMS_FatigueRule(typRule, typConnection))
         Return lTimeZoneID

@@ -108,7 +108,6 @@ Public Class TransportScreenJobsTests
     <Fact>
     Public Sub RegistersFileIsSavedWhereTheUserChoosesInTheDialog()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "WELNEVIK_REGISTER", "WELNEVIKRegisterHeader", "RegisterNo", "W")
         Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [FlagField3]) VALUES ('INV001', 0)")
         TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [SubTotal], [ExtraCharges], [Tax], [Total]) VALUES ('CN000001', @p0, 100, 15, 11.5, 126.5)", lInvoiceID)
         Dim typRegister As New cls_WELNEVIKRegisterHeader With {.DebtorID = 3, .DateFrom = #3/1/2026#, .DateTo = #3/31/2026#, .TotalAmount = 126.5}

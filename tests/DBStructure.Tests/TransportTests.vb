@@ -27,15 +27,9 @@ Public Class TransportTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The AUTO_NUMBER parameter that numbers consignments: table, column, prefix, digits and starting number.</summary>
-    Friend Shared Sub SeedConsignmentNumbering(ByVal typConnection As clsConnectionVars)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CONSIGNMENT', 'Consignment', 'TMS_Consignment', 'Consignment_Number', 'CN', '', 6, 1)"))
-    End Sub
-
     <Fact>
     Public Sub SavedConsignmentGetsANumberAndIsFoundAgain()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
-        SeedConsignmentNumbering(typConnection)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .Instructions = "Leave at dock 3"}
         typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}
         typConsignment.ReceiverAddress = New cls_Address With {.Address = "9 High Street", .Suburb = "Shelbyville", .Postcode = "3000"}
@@ -60,7 +54,6 @@ Public Class TransportTests
     Public Sub ManifestNumberTellsLinehaulFromLocal()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')"))
         Dim lSydneyID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')"))
@@ -85,13 +78,12 @@ Public Class TransportTests
     <Fact>
     Public Sub FleetOdometerFollowsOnlyConfirmedReadings()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'FLEET', 'Fleet', 'Fleet', 'FleetNo', 'T', '', 3, 1)"))
         ' Reading types keep their number in NumField1; 1 is a reading taken by hand.
         Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
 
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
-        Assert.Equal("T001", typFleet.FleetNo)
+        Assert.Equal("T0001", typFleet.FleetNo)
         ' A later reading that goes forward is confirmed and moves the fleet's odometer on.
         Assert.True(clsOdometerReading.InsertTMS_OdometerReading(New cls_TMS_OdometerReading With {.FleetID = typFleet.ID, .ReadDate = Today.AddDays(3), .IndicatedOdomKms = 1600, .ActualOdomKms = 1600, .TypeID = lManualID}, typConnection))
         ' One between them that reads higher than the later one is kept unconfirmed and moves nothing.
@@ -261,8 +253,6 @@ Public Class TransportTests
     <Fact>
     Public Sub FuelTransactionsMoveTheOdometerAndGiveKilometresPerLitre()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "FLEET", "Fleet", "FleetNo", "T")
-        TestDatabase.AddAutoNumber(typConnection, "FUEL_TRANSACTION", "TMS_FuelTransaction", "TransNumber", "F")
         Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
         ' Readings taken with fuel are of the type whose NumField1 is 3.
         TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "FUEL", 3)

@@ -65,7 +65,6 @@ Public Class TransportTraceTests
         clsParamVar.Reset(typConnection, "MANIFEST_STATUS")
         Try
             AddManifestStatus(typConnection, "PROPOSED", e_ManifestStatus.Proposed)
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1), ('AUTO_NUMBER', 'MANIFEST_TEMPLATE', 'Manifest template', 'TMS_ManifestTemplate', 'ManifestNumber', '', '', 5, 1)")
             Dim lDepotID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
             Assert.True(clsDelivCycleSetup.InsertTMS_DelivCycleSetup(New cls_TMS_DelivCycleSetup With {.StartDate = #3/2/2026#, .NumCycleWeeks = 1}, typConnection))
             Dim typRun As New cls_DeliveryRun With {.Code = "NTH", .Description = "North side", .DepotID = lDepotID}

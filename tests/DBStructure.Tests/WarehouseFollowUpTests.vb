@@ -60,7 +60,6 @@ Public Class WarehouseFollowUpTests
     <Fact>
     Public Sub ACompletedTransferOfABoxToAnotherWarehouseTakesTheFilesStoredWithIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim lInStorageID As Long = clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.InStorage, typConnection)
         Dim typBox As New cls_RMS_Records With {.Title = "Box 1", .WarehouseID = 2, .LocationID = 5, .CurStatusID = lInStorageID}
         Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))

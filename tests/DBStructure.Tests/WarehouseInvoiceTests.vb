@@ -5,7 +5,6 @@ Public Class WarehouseInvoiceTests
     Private Shared Function SavedInvoice(ByVal typConnection As clsConnectionVars) As cls_FMS_InvoiceHeader
         ' The printing reads dates through the handler's multilingual processor, which the suite's programs set.
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
-        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Dim colSections As New Dictionary(Of String, String) From {
             {"SummaryHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%DocumentType% - %InvoiceLabel% %InvNo%</LABEL></HEADER>"},
             {"SummaryFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},

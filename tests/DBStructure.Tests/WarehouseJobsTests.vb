@@ -226,7 +226,6 @@ Public Class WarehouseJobsTests
     Public Sub AStocktakeOfChosenProductsCountsOnlyThemAndKeepsTheChoice()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGeneratedID As Long = TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "GEN", eStocktakeStatus.Generated)
-        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
         Dim lIDs(3) As Long
         With typConnection.dbcConnector
             Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GROUP", "HARDWARE", 0)
@@ -256,7 +255,6 @@ Public Class WarehouseJobsTests
     Public Sub AStockOrderLinesPrePlannedBinsAreSavedWithItAndListedWithTheirCodes()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typLine As New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}
         typLine.PrePlanningLines.Add(New cls_StockOrderPrePlanning With {.BinLocationID = lIDs(2), .Qty = 4})
         typLine.PrePlanningLines.Add(New cls_StockOrderPrePlanning With {.BinLocationID = lIDs(1), .Qty = 0})
@@ -308,7 +306,6 @@ Public Class WarehouseJobsTests
     <Fact>
     Public Sub AStorageChargesSummaryAndAConsolidatedChargesDocumentsAreReadBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "STORAGE_CHARGE", "WMS_StorageCharge", "StorageChargeNo", "STC")
         Dim typCharge As New cls_WMS_StorageCharge With {.PrincipalID = 3, .WarehouseID = 2, .StartDate = New Date(2024, 3, 1), .EndDate = New Date(2024, 3, 31), .ChargeTotal = 93}
         typCharge.StorageChargeSummary.Add(New cls_WMS_StorageChargeSummary With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .NumBins = 1, .ChargeQty = 31, .ChargeRate = 3, .ChargeTotal = 93})
         Assert.True(clsStorageCharge.InsertWMS_StorageCharge(typCharge, False, typConnection))

@@ -91,8 +91,7 @@ Public Class WarehouseLastJobsTests
     <Fact>
     Public Sub AnSsccBarcodeNumberCarriesItsCheckDigitAndTheNextFollowsOnWithoutIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "BARCODE_NUMBER", "BarcodeNumber", "Barcode", "0093000")
-        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [FlagField1] = 1 WHERE [Param] = 'AUTO_NUMBER' AND [Code] = 'BARCODE_NUMBER'"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [TextField3] = @Prefix, [FlagField1] = 1 WHERE [Param] = 'AUTO_NUMBER' AND [Code] = @Code", New Hashtable From {{"@Prefix", "0093000"}, {"@Code", "BARCODE_NUMBER"}}))
 
         ' The GS1 check digit: weights 3,1,3,... from the right, then up to the next ten.
         Assert.Equal("009300000017", clsBarCodeNumber.GenerateBarcodeNumber(typConnection))
@@ -169,7 +168,6 @@ Public Class WarehouseLastJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dicStatus = StockCountTests.SeedStatuses(typConnection)
         Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
         Dim lFinishedBinID As Long
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [MakeItem], [ProductGroupID]) SELECT 'DOOR', 'Door', 1, [ProductGroupID] FROM [Product] WHERE [ID] = @ProductID", New Hashtable From {{"@ProductID", lIDs(2)}}))

@@ -42,7 +42,6 @@ Partial Public Class WarehouseLaterJobsTests
     <Fact>
     Public Sub AReservationEditedPassesItsNewReceiverAndDatesToTheFilesInTheBox()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "RMS_RECORD", "RMS_Records", "RecordNo", "RR")
         Dim typBox As New cls_RMS_Records With {.Title = "Box 1"}
         Assert.True(clsRMS_Records.InsertRMS_Records(typBox, typConnection))
         Dim typFile As New cls_RMS_Records With {.Title = "File A", .ParentID = typBox.ID}
@@ -214,7 +213,6 @@ Partial Public Class WarehouseLaterJobsTests
     <Fact>
     Public Sub AStorageChargeEditedReplacesItsDaysAndSummaryWithTheNewOnes()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "STORAGE_CHARGE", "WMS_StorageCharge", "StorageChargeNo", "STC")
         Dim typCharge As New cls_WMS_StorageCharge With {.PrincipalID = 3, .WarehouseID = 2, .StartDate = New Date(2024, 3, 1), .EndDate = New Date(2024, 3, 31), .ChargeTotal = 3}
         typCharge.StorageChargeDetail.Add(New cls_WMS_StorageChargeDetail With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .BinLocationID = 5, .ProductID = 7, .Qty = 1, .ChargeQty = 1, .ChargeRate = 3})
         typCharge.StorageChargeSummary.Add(New cls_WMS_StorageChargeSummary With {.PrincipalID = 3, .ChargeDate = New Date(2024, 3, 1), .NumBins = 1, .ChargeQty = 1, .ChargeRate = 3, .ChargeTotal = 3})

@@ -62,7 +62,6 @@ Partial Public Class WarehouseLaterJobsTests
     Public Sub AReversedDespatchPutsThePackagesStockBackInItsBin()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ProductTests.AddPreference(typConnection, "PACKAGE", "REASON_FOR_CANCEL_PACKAGE", TestDatabase.AddParam(typConnection, "STOCK_ADJUST_REASON", "DAMAGED", 0))
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ADJUSTMENT", "WMS_StockAdjustment", "AdjustmentNo", "SA")
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
         Dim typPackage As cls_WMS_Package = PackageOfTenKeepingItsOriginal(typConnection, lIDs)
         Assert.True(clsPackage.CancelPackage(typPackage.ID, typConnection))
@@ -83,7 +82,6 @@ Partial Public Class WarehouseLaterJobsTests
     <Fact>
     Public Sub APackageAdjustedToNothingIsRestoredToItsOriginalQuantity()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ADJUSTMENT", "WMS_StockAdjustment", "AdjustmentNo", "SA")
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
         Dim typPackage As cls_WMS_Package = PackageOfTenKeepingItsOriginal(typConnection, lIDs)
         Dim typOff As New cls_WMS_StockTransaction With {.ProductID = lIDs(3), .WarehouseID = lIDs(0), .BinLocationID = lIDs(1), .UOMID = lIDs(4), .Qty = -10, .TransactionQty = -10,
@@ -168,7 +166,6 @@ Partial Public Class WarehouseLaterJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dicStatus = StockCountTests.SeedStatuses(typConnection)
         Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
         Dim typStocktake As New cls_Stocktake With {.Description = "Full count", .WarehouseID = lIDs(0), .StocktakeStatusID = dicStatus(eStocktakeStatus.Generated), .IsFullWarehouseStocktake = DBConnector.YesNoType.Yes, .DateCreated = Now}
         Assert.True(clsStocktake.InsertStocktake(typStocktake, False, False, False, typConnection))
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [SOHQty] = 12 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(3)}}))
@@ -240,7 +237,6 @@ Partial Public Class WarehouseLaterJobsTests
     Public Sub ACancelledConsolidatedChargeSetsItsReceiptsBackToPricedAndIsRemoved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPricedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", eStockOrderFinStatus.Priced)
-        TestDatabase.AddAutoNumber(typConnection, "WMS_CONSOL_CHARGE", "WMS_ConsolCharge", "ChargeNo", "CH")
         Dim lOrderID As Long
         With typConnection.dbcConnector
             Dim colOrder As New Hashtable From {{"@StatusID", clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)}, {"@FinStatusID", lPricedID}, {"@ReceiptDate", New Date(2024, 5, 10)}}

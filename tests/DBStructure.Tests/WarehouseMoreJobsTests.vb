@@ -4,7 +4,6 @@ Public Class WarehouseMoreJobsTests
 
     ''' <summary>An entered stock order of 6, its statuses set as the order screen sets them, of the seeded product (WarehouseTests.SeedTenInBinA). Returns its ID.</summary>
     Friend Shared Function OrderSix(typConnection As clsConnectionVars, lIDs() As Long) As Long
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today,
             .StatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Entered),
             .FinancialStatusID = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", eStockOrderFinStatus.Entered)}
@@ -283,7 +282,6 @@ Public Class WarehouseMoreJobsTests
         For nType As Integer = 1 To 2
             TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         Assert.True(clsAMS_Product.InsertAMS_Product(New cls_AMS_Product With {.Code = "LAPTOP", .Description = "Laptop"}, typConnection))
         Dim typAsset As New cls_AMS_Asset With {.ProductID = clsAMS_Product.GetAMS_Product(" WHERE [AMS_Product].[Code] = 'LAPTOP'", typConnection).ID, .LocationID = 3, .PurchaseDate = Today, .PurchaseCost = 1200}
         Assert.True(clsAsset.InsertAMS_Asset(typAsset, typConnection))
@@ -303,7 +301,6 @@ Public Class WarehouseMoreJobsTests
     <Fact>
     Public Sub AReOrderEditedReplacesItsLinesAndWarehousesAndIsDeletedOnlyAtTheStatusExpected()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_REORDER", "StockReOrder", "StockReOrderNo", "RO")
         Dim typReOrder As New cls_StockReOrder With {.Description = "Weekly top-up", .WarehouseID = 2, .SupplierID = 6, .StatusID = 5}
         typReOrder.StockReOrderLines = {New cls_StockReOrderLine With {.ProductID = 7, .OrderQty = 24, .SupplierID = 6, .WarehouseID = 2}}
         typReOrder.Warehouses.Add(New cls_StockReOrderWarehouse With {.WarehouseID = 2})
@@ -332,8 +329,6 @@ Public Class WarehouseMoreJobsTests
         For nType As Integer = 1 To 2
             TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
-        TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
         Dim typParents() As cls_AMS_Asset = {New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today}, New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today}}
         For Each typParent As cls_AMS_Asset In typParents
             Assert.True(clsAsset.InsertAMS_Asset(typParent, typConnection))

@@ -212,7 +212,6 @@ Public Class WarehouseRoundSevenTests
     Public Sub AStockReceiptIsShownInThePreview()
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Receipt %OrderNo%</LABEL></HEADER>"}), ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('STOCK_ORDER_PRINT_FORMAT', @Code, @Code, @Section, 10, GETDATE())", New Hashtable From {{"@Code", sSection(0)}, {"@Section", sSection(1)}}))
         Next

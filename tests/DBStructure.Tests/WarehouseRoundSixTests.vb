@@ -260,7 +260,6 @@ Public Class WarehouseRoundSixTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dicStatus = StockCountTests.SeedStatuses(typConnection)
         Dim lIDs() As Long = StockCountTests.SeedTenToCount(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
         With typConnection.dbcConnector
             ' A second product of the same group in the same bin, not chosen.
             Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [ProductGroupID]) SELECT 'LATCH', 'Latch', [ProductGroupID] FROM [Product] WHERE [ID] = @ProductID", New Hashtable From {{"@ProductID", lIDs(2)}}))
@@ -280,7 +279,6 @@ Public Class WarehouseRoundSixTests
     Public Sub AConsolidatedChargeRegeneratedOverALongerRangeTakesInTheLaterReceipt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPricedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_FIN_STATUS", eStockOrderFinStatus.Priced)
-        TestDatabase.AddAutoNumber(typConnection, "WMS_CONSOL_CHARGE", "WMS_ConsolCharge", "ChargeNo", "CH")
         Dim lOrderIDs As New List(Of Long)
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('BOX', 'Box')"))
@@ -314,8 +312,6 @@ Public Class WarehouseRoundSixTests
         For nType As Integer = 1 To 6
             TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
-        TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
         Dim typTruck As New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today, .PurchaseCost = 900}
         Dim typTrailer As New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today, .PurchaseCost = 500}
         Assert.True(clsAsset.InsertAMS_Asset(typTruck, typConnection))

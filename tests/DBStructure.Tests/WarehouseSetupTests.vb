@@ -85,7 +85,6 @@ Public Class WarehouseSetupTests
             Next
             Assert.True(.ExecSQL("INSERT INTO [Email] ([EmailTypeID], [ReferenceID], [ReferenceType], [EmailAddress], [IsDefault]) VALUES (0, 9, @Type, 'stores@example.test', 1)", New Hashtable From {{"@Type", CInt(ReferenceType.DEBTOR)}}))
         End With
-        TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Dim typOrder As New cls_StockOrder With {.ID = 3}
         typOrder.Customer.ID = 9
 
@@ -99,7 +98,6 @@ Public Class WarehouseSetupTests
     <Fact>
     Public Sub AServiceChargeIsNumberedAndReadBackWithItsLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddAutoNumber(typConnection, "SERVICE_CHARGE", "WMS_ServiceCharge", "ServiceChargeNo", "SC")
         Dim lHandlingID As Long = TestDatabase.AddParam(typConnection, "CHARGE_TYPE", "HANDLING", 1)
         Dim typCharge As New cls_WMS_ServiceCharge With {.PrincipalID = 4, .WarehouseID = 2, .ChargeDate = New Date(2024, 3, 3), .SubTotal = 30, .ChargeTotal = 33, .Tax = 3,
             .ServiceChargeLines = {New cls_WMS_ServiceChargeLine With {.ChargeTypeID = lHandlingID, .ChargeQuantity = 3, .ChargeRate = 10, .LineTotal = 30, .Tax = 3, .Notes = "Pallets in"}}}
@@ -134,7 +132,6 @@ Public Class WarehouseSetupTests
         Dim typCompany As New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .ABN = "12 345 678 901"}
         typCompany.PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}
         Assert.True(clsCompanyInfo.SaveCompanyInfo(typCompany, typConnection))
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim colSections As New Dictionary(Of String, String) From {
             {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Stock order %OrderNo%</LABEL></HEADER>"},
             {"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}}

@@ -88,7 +88,6 @@ Public Class WarehouseStockJobsTests
     ''' <summary>An entered order of principal 3 from warehouse 4 for iCartons cartons of 12 of product 31, grade PRIME, whose stock is 40 in bin A-01
     ''' and 30 in bin B-01, and its lines and batch details as its despatch reads them. Returns the grade's ID.</summary>
     Private Shared Function SeedGradedOrder(typConnection As clsConnectionVars, iCartons As Integer, ByRef dtsLines As DataSet, ByRef dtsBatches As DataSet) As Long
-        CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
         Dim lGradeID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_GRADE", "PRIME", 1)
         For Each sBin As String In {"A-01", "B-01"}

@@ -124,7 +124,6 @@ Public Class WarehouseTests
             lWarehouseID = .Identity
             Assert.True(.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (@WarehouseID, 'A-01', 'Aisle A')", New Hashtable From {{"@WarehouseID", lWarehouseID}}))
             lBinID = .Identity
-            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_ADJUSTMENT', 'Stock adjustments', 'WMS_StockAdjustment', 'AdjustmentNo', 'SA', '', 5, 1)"))
         End With
         Dim typProduct As New cls_Product With {.Code = "BOLT", .LongDescription = "Bolt"}
         Assert.True(clsProduct.InsertProduct(typProduct, typConnection))
@@ -165,7 +164,6 @@ Public Class WarehouseTests
             Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 10)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
             Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWHBatch] ([ProductID], [WarehouseID], [SOHQty]) VALUES (@ProductID, @WarehouseID, 10)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@WarehouseID", lIDs(0)}}))
             Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [SOHQty]) VALUES (@ProductID, @WarehouseID, 10)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@WarehouseID", lIDs(0)}}))
-            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'STOCK_MOVEMENT', 'Stock movements', 'StockMovement', 'StockMovementNo', 'SM', '', 5, 1)"))
         End With
         Return lIDs
     End Function
@@ -230,7 +228,6 @@ Public Class WarehouseTests
     Public Sub AStockOrderIsNumberedKeepsItsLinesAndPutsTheirQuantityOnOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenInBinA(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today, .CustomerReference = "Inbound 7"}
         typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
 
@@ -311,7 +308,6 @@ Public Class WarehouseTests
     Public Sub ReceiptingAStockOrderPutsItsStockInTheReceiptBin()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenInBinA(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
         typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
         Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
@@ -336,7 +332,6 @@ Public Class WarehouseTests
     Public Sub TheAlternateBatchPrintSumsABatchReceivedTwiceIntoTheSameBin()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenInBinA(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
         typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
         Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
@@ -365,7 +360,6 @@ Public Class WarehouseTests
     Public Sub AnOrderLinesReceiptLabelsAreCountedInItsStorageUnitsWithNoAllergens()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenInBinA(typConnection)
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
         typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 6}}
         Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
@@ -384,7 +378,6 @@ Public Class WarehouseTests
     Public Sub ACancelledPackageTakesItsStockOutAndCancelsItsNumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ProductTests.AddPreference(typConnection, "PACKAGE", "REASON_FOR_CANCEL_PACKAGE", TestDatabase.AddParam(typConnection, "STOCK_ADJUST_REASON", "DAMAGED", 0))
-        TestDatabase.AddAutoNumber(typConnection, "STOCK_ADJUSTMENT", "WMS_StockAdjustment", "AdjustmentNo", "SA")
         Dim lIDs() As Long = SeedTenInBinA(typConnection)
         Dim typPackage As cls_WMS_Package = SavePackageOfTheTenInBinA(typConnection, lIDs)
 

@@ -102,7 +102,6 @@ Public Class YesNoSettingMoreRoundEightTests
         For Each lProductID As Long In {lPaint, lResin}
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (-1, @p0, 3, @p1, 500)", lProductID, lBinID)
         Next
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 60, .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)), .WarehouseID = 3,
                                                    .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#, .BatchProcLines = {}, ._IsCompletion = True}
         typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 36, .MixName = "Mix", ._SOHConvQty = 1}}
