@@ -89,7 +89,6 @@ Public Class EmailSetupTests
     Public Sub ARejectedPickupIsAlertedThroughTheDepotSetupToTheDepot()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim db = typConnection.dbcConnector
-        TransportTests.SeedConsignmentNumbering(typConnection)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .PickupDepotID = 2}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
         Dim lConsignmentID As Long = typConsignment.ID
