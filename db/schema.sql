@@ -14865,6 +14865,179 @@ GO
 -- ---- Print layouts: warehouse and manufacturing printouts ----
 
 -- ---- Print layouts: orders, POS and finance printouts ----
+-- A printout's plain layout in a Param list is a row a section (Code the section the code asks for, TextField4 its
+-- markup, NumField1 its height in mm, NumField2 the page height where the code reads one, NumField3 a text wrap width):
+-- the code fills in each section's %...% names and stacks the sections down the page, a line's top at %LineY1%; the
+-- first section opens the REPORT and the footer closes it, and lib/Print_Preview draws the LABELs of its sections.
+-- The purchase order (clsPrintPurchaseOrder): its number, supplier and date, a row a line, the order total.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_ORDER_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Purchase Order</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%OrderNo%</LABEL><LABEL X="10" Y="22">%CustDetails%</LABEL><LABEL X="150" Y="22">%OrderDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_ORDER_PRINT_FORMAT', 'LINE_DETAILS', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode%</LABEL><LABEL X="45" Y="%LineY1%">%ProductDescription%</LABEL><LABEL X="130" Y="%LineY1%">%Quantity%</LABEL><LABEL X="170" Y="%LineY1%">%LineExtCost%</LABEL></BODY>', 6, 0, 80, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_ORDER_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalOrder%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+-- The sales invoice (clsSalesOrderPrint): its title and number, customer and date, a row a line, the invoice total (a page that goes on says so).
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">%DocumentTitle%</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%PrintDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRINT_FORMAT', 'LineDetail', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%Product%</LABEL><LABEL X="45" Y="%LineY1%">%Description%</LABEL><LABEL X="130" Y="%LineY1%">%QtySupplied%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRINT_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="130" Y="272">%Continued%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRINT_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalAmount%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+-- The pro forma invoice of a sales order or quote (clsSalesOrderProFormaInvoice): its number (the order number until one is reserved), customer and date, a row a line, the total.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">%DocumentTitle%</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%OrderDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', 'LineDetail', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%Product%</LABEL><LABEL X="45" Y="%LineY1%">%Description%</LABEL><LABEL X="130" Y="%LineY1%">%QtyOrdered%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="130" Y="272">%Continued%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalAmount%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+-- The sales quote (clsSalesQuotePrint): its number, customer and date, a row a line, the total (continued on a page that goes on).
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_QUOTE_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Quotation</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%QuoteNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%OrderDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_QUOTE_PRINT_FORMAT', 'LineDetail', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%Product%</LABEL><LABEL X="45" Y="%LineY1%">%Description%</LABEL><LABEL X="130" Y="%LineY1%">%QtyOrd%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_QUOTE_PRINT_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalAmount%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+-- The purchase credit invoice (clsPurchaseCreditPrint): the invoice number, supplier and credit number, a row a line, the total.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_CREDIT_INVOICE_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Purchase Credit</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%PurchaseCreditNo%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_CREDIT_INVOICE_PRINT_FORMAT', 'LineDetail', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%Product%</LABEL><LABEL X="45" Y="%LineY1%">%Description%</LABEL><LABEL X="130" Y="%LineY1%">%QtyCredited%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_CREDIT_INVOICE_PRINT_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="130" Y="272">Continued</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_CREDIT_INVOICE_PRINT_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalAmount%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+-- The cash receipt (clsPrintCashReceipt): its number, debtor and date, a row a document paid, the amount received.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('CASH_RECEIPT_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Receipt</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%CashReceiptNo%</LABEL><LABEL X="10" Y="22">%DebtorName%</LABEL><LABEL X="150" Y="22">%ReceiptDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('CASH_RECEIPT_PRINT_FORMAT', 'LineDetail', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%DocumentNo%</LABEL><LABEL X="45" Y="%LineY1%">%Reference%</LABEL><LABEL X="130" Y="%LineY1%">%DocumentDate%</LABEL><LABEL X="170" Y="%LineY1%">%Amount%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('CASH_RECEIPT_PRINT_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="130" Y="272">Continued</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('CASH_RECEIPT_PRINT_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalAmount%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+-- The prompt payment (clsPrintPromptPayment): its number, payee and date, a row a line paid and a row a distribution, the amount paid.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PROMPT_PAYMENT_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Payment</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%PromptPaymentNo%</LABEL><LABEL X="10" Y="22">%PayeeName%</LABEL><LABEL X="150" Y="22">%PaymentDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PROMPT_PAYMENT_PRINT_FORMAT', 'InvoiceLineDetail', 'Invoice line', '<BODY><LABEL X="10" Y="%LineY1%">%Reference%</LABEL><LABEL X="45" Y="%LineY1%">%Description%</LABEL><LABEL X="130" Y="%LineY1%">%InvoiceDate%</LABEL><LABEL X="170" Y="%LineY1%">%TotalAmount%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PROMPT_PAYMENT_PRINT_FORMAT', 'DistLineDetail', 'Distribution line', '<BODY><LABEL X="10" Y="%LineY1%">%AccountNo%</LABEL><LABEL X="45" Y="%LineY1%">%Description%</LABEL><LABEL X="170" Y="%LineY1%">%Amount%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PROMPT_PAYMENT_PRINT_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="130" Y="272">Continued</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PROMPT_PAYMENT_PRINT_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalAmount%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+-- The bank deposit slip (clsBankDepositPrint): the account deposited to, a row a cheque, the totals of cheques, cash and all.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('BANK_DEPOSIT_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Bank Deposit</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%DatePrinted%</LABEL><LABEL X="10" Y="22">%AccountName%</LABEL><LABEL X="100" Y="22">%BSBNo% %AccountNo%</LABEL></HEADER>', 50, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('BANK_DEPOSIT_PRINT_FORMAT', 'LINE_DETAIL', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%ChequeNo%</LABEL><LABEL X="45" Y="%LineY1%">%Drawer% %Bank%</LABEL><LABEL X="170" Y="%LineY1%">%Amount%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('BANK_DEPOSIT_PRINT_FORMAT', 'TOTALS', 'Totals', '<BODY><LABEL X="130" Y="%LineY1%">Cheques %TotalCheques%</LABEL><LABEL X="130" Y="%LineY2%">Cash %TotalCash%</LABEL><LABEL X="130" Y="%LineY3%">Total %TotalReceipts%</LABEL></BODY>', 20, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('BANK_DEPOSIT_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Document footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
+GO
+-- The customer order pick slip and despatch docket (clsCustomerOrderPickSlip): the title and order number, customer and date, a row a line (ordered and shipped), the docket copy name.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('CUSTOMER_PICK_SLIP', 'Document Header', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">%DocumentTitle%</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%OrderNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%OrderDate%</LABEL></HEADER>', 50, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('CUSTOMER_PICK_SLIP', 'Line Detail', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%Product%</LABEL><LABEL X="45" Y="%LineY1%">%Description%</LABEL><LABEL X="130" Y="%LineY1%">%QtyOrd%</LABEL><LABEL X="170" Y="%LineY1%">%QtyShipped%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('CUSTOMER_PICK_SLIP', 'Document Footer', 'Document footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('CUSTOMER_PICK_SLIP', 'DD_Document Footer', 'Despatch docket footer', '<FOOTER><LABEL X="10" Y="278">%CopyType%</LABEL><LABEL X="10" Y="285">Page %PageNo%</LABEL></FOOTER></REPORT>', 20, 0, 0, GETDATE())
+GO
+-- The customer orders' bulk pick slip (clsCustOrderBulkPickSlip): the slip number, warehouse, a row a bin and under it a row an order line taken from it.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('BULK_PICKSLIP_PRINTING_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Bulk Pick Slip</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%SlipNumber%</LABEL><LABEL X="10" Y="22">%WarehouseDetails%</LABEL></HEADER>', 50, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('BULK_PICKSLIP_PRINTING_FORMAT', 'Bin Line', 'Bin line', '<BODY><LABEL X="10" Y="%LineY1%">%BinLocationCode%</LABEL><LABEL X="45" Y="%LineY1%">%Product% %Description%</LABEL><LABEL X="130" Y="%LineY1%">%Batch%</LABEL><LABEL X="170" Y="%LineY1%">%TotalQty%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('BULK_PICKSLIP_PRINTING_FORMAT', 'Order Line', 'Order line', '<BODY><LABEL X="45" Y="%LineY1%">%OrderNo% %LineNo%</LABEL><LABEL X="130" Y="%LineY1%">%DelArea%</LABEL><LABEL X="170" Y="%LineY1%">%QtyShipped%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('BULK_PICKSLIP_PRINTING_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo%</LABEL><LABEL X="130" Y="285">%PrintedBy% %PrintWhen%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
+GO
+-- The withholding tax certificate (clsPrintWTForm): its number, the withholder and the payee, a row a tax withheld, the totals in figures and words.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('WTAX_PRINTFORMAT', 'DOCUMENT_HEADER', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Withholding Tax Certificate</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%FormNo%</LABEL><LABEL X="10" Y="22">%WrName%</LABEL><LABEL X="110" Y="22">%WdName%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('WTAX_PRINTFORMAT', 'LINE_DETAILS', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%DatePaid%</LABEL><LABEL X="45" Y="%LineY1%">%TaxDesc%</LABEL><LABEL X="130" Y="%LineY1%">%PaymentAmt%</LABEL><LABEL X="170" Y="%LineY1%">%TaxAmt%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('WTAX_PRINTFORMAT', 'DOCUMENT_FOOTER', 'Document footer', '<FOOTER><LABEL X="10" Y="265">%TotalTaxWords%</LABEL><LABEL X="130" Y="272">%TotalPayment%</LABEL><LABEL X="170" Y="272">%TotalTax%</LABEL><LABEL X="10" Y="285">%CopyType%</LABEL></FOOTER></REPORT>', 35, 0, 0, GETDATE())
+GO
+-- The freight invoice (clsTMSInvoicePrint) and its detailed kind (clsTMSInvoicePrint_Detail): the invoice number, customer and date, a row a consignment and under it a row a charge, the GST and total (the detailed kind with the consignment notes), the remittance slip.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Tax Invoice</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%InvoiceDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'ConsignmentHeader', 'Consignment header', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL><LABEL X="45" Y="%LineY2%">%ConDate%</LABEL></BODY>', 8, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'LineDetail', 'Line', '<BODY><LABEL X="45" Y="%LineY3%">%Description%</LABEL><LABEL X="130" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'SummaryDetails', 'Summary', '<BODY><LABEL X="130" Y="%LineY1%">GST %TotalGST%</LABEL><LABEL X="130" Y="%LineY5%">Total %TotalAmount%</LABEL></BODY>', 20, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'RemittanceDetails', 'Remittance', '<BODY><LINE X1="10" Y1="%LineY11%" X2="200" Y2="%LineY11%"/><LABEL X="10" Y="%LineY13%">Remittance %AccountNo% %InvoiceNo%</LABEL><LABEL X="130" Y="%LineY13%">Due %TotalDue%</LABEL></BODY>', 20, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Tax Invoice</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%InvoiceDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'ConsignmentHeader', 'Consignment header', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL><LABEL X="45" Y="%LineY2%">%ConDate%</LABEL></BODY>', 8, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'LineDetail', 'Line', '<BODY><LABEL X="45" Y="%LineY3%">%ItemDesc%</LABEL><LABEL X="130" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'SummaryDetails', 'Summary', '<BODY><LABEL X="10" Y="%LineY1%">%CRMNotes%</LABEL><LABEL X="130" Y="%LineY1%">GST %TotalGST%</LABEL><LABEL X="130" Y="%LineY5%">Total %TotalAmount%</LABEL></BODY>', 20, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'RemittanceDetails', 'Remittance', '<BODY><LINE X1="10" Y1="%LineY11%" X2="200" Y2="%LineY11%"/><LABEL X="10" Y="%LineY13%">Remittance %AccountNo% %InvoiceNo%</LABEL><LABEL X="130" Y="%LineY13%">Due %TotalDue%</LABEL></BODY>', 20, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
+GO
+-- The print layouts loaded by name ([PrintingFormat]: Report the REPORT of sections drawn over the first table that
+-- SQL_Statement returns, DATA a column of its row, a REPEAT section a row of each line; the %...% names in SQL_Statement
+-- are the values the caller hands over).
+-- The manual invoice (clsManualInvoicePrint, clsTMSInvoicePrint_Detail.PrintInvoice_Manual): its number, customer and
+-- date, a row a line, the invoice total.
+INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) VALUES ('TMS_ManualInvoice',
+ '<REPORT WIDTH="210" HEIGHT="297"><HEADER HEIGHT="50"><LABEL X="10" Y="10" FONT-SIZE="14">Tax Invoice</LABEL><DATA X="150" Y="10" FONT-SIZE="14">InvoiceNo</DATA><DATA X="10" Y="22">CustName</DATA><DATA X="150" Y="22" FORMAT="dd/MM/yyyy">InvoiceDate</DATA></HEADER><BODY HEIGHT="210" REPEAT="TRUE" REPEAT-ROW-HEIGHT="6"><DATA X="10" Y="0">Description</DATA><DATA X="130" Y="0" FORMAT="0.##">Qty</DATA><DATA X="170" Y="0" FORMAT="0.00">Amount</DATA></BODY><FOOTER HEIGHT="37"><LABEL X="130" Y="12">Total</LABEL><DATA X="170" Y="12" FORMAT="0.00">TotalAmount</DATA></FOOTER></REPORT>',
+ '<|START|=Table>SELECT H.[InvoiceNo], H.[CustName], H.[DateField1] AS [InvoiceDate], H.[TotalAmount], L.[Notes] AS [Description], L.[Qty], L.[Amount] FROM [FMS_InvoiceHeader] H LEFT JOIN [FMS_InvoiceLines] L ON L.[InvoiceHeaderID] = H.[ID] WHERE H.[ID] = %invoiceid% ORDER BY L.[LineID], L.[ID]<|END|>', GETDATE())
+GO
+-- The recipient created tax invoice of a creditor invoice (clsCreditorInvoice, %InvoiceID%), a driver payment
+-- (clsDriverPaymt, %DriverPaymtID%) or a subcontractor payment (clsSubcontractorPayment, %SubcontractorPaymentID%): the
+-- document's number, payee, date and amount. Each caller hands over its own ID only, so each part compares the ID as text
+-- with its own name, which stays as it is (and matches nothing) in the others.
+INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) VALUES ('FMS_RecipientCreatedInvoice',
+ '<REPORT WIDTH="210" HEIGHT="297"><HEADER HEIGHT="50"><LABEL X="10" Y="10" FONT-SIZE="14">Recipient Created Tax Invoice</LABEL><DATA X="150" Y="10" FONT-SIZE="14">DocumentNo</DATA><DATA X="10" Y="22">PayeeName</DATA><DATA X="150" Y="22" FORMAT="dd/MM/yyyy">DocumentDate</DATA></HEADER><BODY HEIGHT="210"/><FOOTER HEIGHT="37"><LABEL X="130" Y="12">Total</LABEL><DATA X="170" Y="12" FORMAT="0.00">Amount</DATA></FOOTER></REPORT>',
+ '<|START|=Table>SELECT I.[InvoiceNo] AS [DocumentNo], C.[Name] AS [PayeeName], I.[InvoiceDate] AS [DocumentDate], I.[GrossAmount] AS [Amount] FROM [FMS_CreditorInvoice] I LEFT JOIN [Creditor] C ON C.[ID] = I.[CreditorID] WHERE CAST(I.[ID] AS NVARCHAR(20)) = ''%InvoiceID%''
+ UNION ALL SELECT P.[PaymentNo], D.[Name], P.[PaymentDate], P.[TotalAmount] FROM [TMS_DriverPaymtHeader] P LEFT JOIN [TMS_Driver] D ON D.[ID] = P.[DriverID] WHERE CAST(P.[ID] AS NVARCHAR(20)) = ''%DriverPaymtID%''
+ UNION ALL SELECT S.[PaymentNo], C.[Name], S.[PaymentDate], S.[TotalAmount] FROM [SubcontractorPaymentHeader] S LEFT JOIN [TMS_Subcontractor] T ON T.[ID] = S.[SubcontractorID] LEFT JOIN [Creditor] C ON C.[ID] = T.[CreditorID] WHERE CAST(S.[ID] AS NVARCHAR(20)) = ''%SubcontractorPaymentID%''<|END|>', GETDATE())
+GO
+-- The remittance advice of a creditor payment (clsCreditorPayment.PrintRemittanceToPDF, %PaymentID%): the payment number,
+-- creditor and date, a row a document paid, the amount paid.
+INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) VALUES ('REMITTANCE_ADVICE_PRINT',
+ '<REPORT WIDTH="210" HEIGHT="297"><HEADER HEIGHT="50"><LABEL X="10" Y="10" FONT-SIZE="14">Remittance Advice</LABEL><DATA X="150" Y="10" FONT-SIZE="14">PaymentNo</DATA><DATA X="10" Y="22">CreditorName</DATA><DATA X="150" Y="22" FORMAT="dd/MM/yyyy">PaymentDate</DATA></HEADER><BODY HEIGHT="210" REPEAT="TRUE" REPEAT-ROW-HEIGHT="6"><DATA X="10" Y="0">PaymentReference</DATA><DATA X="170" Y="0" FORMAT="0.00">AmountPaid</DATA></BODY><FOOTER HEIGHT="37"><LABEL X="130" Y="12">Total</LABEL><DATA X="170" Y="12" FORMAT="0.00">TotalAmount</DATA></FOOTER></REPORT>',
+ '<|START|=Table>SELECT H.[PaymentNo], C.[Name] AS [CreditorName], H.[PaymentDate], H.[TotalAmount], L.[PaymentReference], L.[AmountPaid] FROM [FMS_CreditorPaymentsHeader] H LEFT JOIN [Creditor] C ON C.[ID] = H.[CreditorID] LEFT JOIN [FMS_CreditorPaymentsLines] L ON L.[CreditorPaymentsHeaderID] = H.[ID] WHERE H.[ID] = %PaymentID% ORDER BY L.[ID]<|END|>', GETDATE())
+GO
+-- The bank reconciliation of a bank account and of a GL account (clsBankReconciliation.PrintBankReconciliation,
+-- %BankReconciliationID%): the statement number, account and date, the opening and closing balances.
+INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) VALUES ('FMS_BankReconciliation',
+ '<REPORT WIDTH="210" HEIGHT="297"><HEADER HEIGHT="50"><LABEL X="10" Y="10" FONT-SIZE="14">Bank Reconciliation</LABEL><DATA X="150" Y="10" FONT-SIZE="14">StatementNo</DATA><DATA X="10" Y="22">AccountName</DATA><DATA X="150" Y="22" FORMAT="dd/MM/yyyy">StatementDate</DATA></HEADER><BODY HEIGHT="30"><LABEL X="10" Y="0">Opening balance</LABEL><DATA X="170" Y="0" FORMAT="0.00">OpeningBalance</DATA><LABEL X="10" Y="6">Closing balance</LABEL><DATA X="170" Y="6" FORMAT="0.00">ClosingBalance</DATA></BODY></REPORT>',
+ '<|START|=Table>SELECT R.[StatementNo], B.[AccountName], R.[StatementDate], R.[OpeningBalance], R.[ClosingBalance] FROM [FMS_BankReconciliation] R LEFT JOIN [FMS_BankAccount] B ON B.[ID] = R.[BankAccountID] WHERE R.[ID] = %BankReconciliationID%<|END|>', GETDATE())
+GO
+INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) VALUES ('FMS_GLAccountReconciliation',
+ '<REPORT WIDTH="210" HEIGHT="297"><HEADER HEIGHT="50"><LABEL X="10" Y="10" FONT-SIZE="14">GL Account Reconciliation</LABEL><DATA X="150" Y="10" FONT-SIZE="14">StatementNo</DATA><DATA X="10" Y="22">GL_AccountNo</DATA><DATA X="150" Y="22" FORMAT="dd/MM/yyyy">StatementDate</DATA></HEADER><BODY HEIGHT="30"><LABEL X="10" Y="0">Opening balance</LABEL><DATA X="170" Y="0" FORMAT="0.00">OpeningBalance</DATA><LABEL X="10" Y="6">Closing balance</LABEL><DATA X="170" Y="6" FORMAT="0.00">ClosingBalance</DATA></BODY></REPORT>',
+ '<|START|=Table>SELECT R.[StatementNo], G.[GL_AccountNo], R.[StatementDate], R.[OpeningBalance], R.[ClosingBalance] FROM [FMS_BankReconciliation] R LEFT JOIN [FMS_GL_Account] G ON G.[ID] = R.[GLAccountID] WHERE R.[ID] = %BankReconciliationID%<|END|>', GETDATE())
+GO
+-- The receipt labels of a purchase order's lines (clsPOReceiptLabels.Print: prod_receiptlabels before the order is
+-- receipted, prod_receiptlabels_alt after; PrintLabelsForStock: the alt one): a label of the product, batch and quantity.
+INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) VALUES ('prod_receiptlabels',
+ '<REPORT WIDTH="100" HEIGHT="50"><HEADER><LABEL X="5" Y="4" FONT-SIZE="14">%ProductCode%</LABEL><LABEL X="5" Y="12">%ProductDesc%</LABEL><LABEL X="5" Y="20">%PurchaseOrderNo% %SupplierName%</LABEL><LABEL X="5" Y="28">Batch %Batch%</LABEL><LABEL X="5" Y="36">Qty %Quantity%</LABEL></HEADER></REPORT>',
+ '', GETDATE())
+GO
+INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) VALUES ('prod_receiptlabels_alt',
+ '<REPORT WIDTH="100" HEIGHT="50"><HEADER><LABEL X="5" Y="4" FONT-SIZE="14">%ProductCode%</LABEL><LABEL X="5" Y="12">%ProductDesc%</LABEL><LABEL X="5" Y="20">Received %ReceiptDate%</LABEL><LABEL X="5" Y="28">Batch %Batch%</LABEL><LABEL X="5" Y="36">Qty %Quantity%</LABEL></HEADER></REPORT>',
+ '', GETDATE())
+GO
 
 -- ==== The shared classes (codes, files, SMS, employees, preferences, ...): tables, functions and stored statements ====
 -- Stored statement grdStockPutawayProduct (clsPutAwayLine.GetPutAwayLines): the product lines of a put-away (%PutAwayID%),

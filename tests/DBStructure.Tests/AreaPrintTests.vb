@@ -148,14 +148,19 @@ Public Class AreaPrintTests
     <Fact>
     Public Sub DriverAndSubcontractorPaymentsPrintToPdfAsRecipientCreatedInvoices()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddFormat(typConnection, "FMS_RecipientCreatedInvoice", "RCTI %Payment%", "SELECT 'D' || '%DriverPaymtID%' || 'S' || '%SubcontractorPaymentID%' AS Payment")
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_DriverPaymtHeader] ([PaymentNo], [TotalAmount]) VALUES ('DP-7', 70)"))
+        Dim lDriverPaymentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [SubcontractorPaymentHeader] ([PaymentNo], [TotalAmount]) VALUES ('SP-8', 80)"))
+        Dim lSubcontractorPaymentID As Long = dbc.Identity
         Dim sFolder As String = NewFolder()
 
-        Assert.True(clsDriverPaymt.PrintPaymentToPDF(7, sFolder & "D7.pdf", typConnection))
-        Assert.True(clsSubcontractorPayment.PrintPaymentToPDF(8, sFolder & "S8.pdf", typConnection))
+        Assert.True(clsDriverPaymt.PrintPaymentToPDF(lDriverPaymentID, sFolder & "D7.pdf", typConnection))
+        Assert.True(clsSubcontractorPayment.PrintPaymentToPDF(lSubcontractorPaymentID, sFolder & "S8.pdf", typConnection))
 
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "D7.pdf"), 0, 4))
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "S8.pdf"), 0, 4))
+        ' Each on the shipped layout, its payment's number alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "D7.pdf")(0), 150, 10, 50, 7))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "S8.pdf")(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -209,13 +214,12 @@ Public Class AreaPrintTests
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [Serial_Batch] = 'LOT7'"))
         Dim lBatchBinID As Long = CLng(Scalar(typConnection, "SELECT [ID] FROM [WMS_ProdWHBatchBin]"))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "prod_receiptlabels_alt", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %ProductDesc% batch %Batch% use by %UseByDate%</LABEL></REPORT>"}, typConnection))
         Dim bShown As Boolean
         Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsStockOrderReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection), bShown)
 
         Assert.True(bShown)
-        Assert.Contains("NUT Nut batch LOT7 use by ....", sMarkup)
+        Assert.Contains(">NUT<", sMarkup)
+        Assert.Contains(">Batch LOT7<", sMarkup)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -243,11 +247,12 @@ Public Class AreaPrintTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
         Dim lInvoiceID As Long = dbc.Identity
-        AddFormat(typConnection, "TMS_ManualInvoice", "Invoice %InvoiceNo%", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%")
-        Dim bShown As Boolean
-        PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Manual(lInvoiceID, typConnection), bShown)
+        PrintLayoutsOrdersFinanceTests.SignIn(typConnection)
 
-        Assert.True(bShown)
+        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsOrdersFinanceTests.PreviewedPages(Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Manual(lInvoiceID, typConnection))
+
+        ' Previewed on the shipped layout, the invoice number alone at the top right.
+        Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(Assert.Single(lstPages), 150, 10, 50, 7))
         Assert.Equal(1, CInt(Scalar(typConnection, "SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -261,7 +266,6 @@ Public Class AreaPrintTests
             Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES (@No, 0)", New Hashtable From {{"@No", sInvoiceNo}}))
             dicInvoices.Add(dbc.Identity, sInvoiceNo)
         Next
-        AddFormat(typConnection, "TMS_ManualInvoice", "Invoice %InvoiceNo%", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%")
         ' The suite's callers keep printing failures from message boxes while messages are suppressed.
         Print_Preview.PrintPreview.SuppressErrors = True
         Dim bShown As Boolean
@@ -273,17 +277,6 @@ Public Class AreaPrintTests
         Assert.IsType(Of Drawing.Printing.InvalidPrinterException)(Print_Preview.PrintPreview.ErrorException)
         Print_Preview.PrintPreview.ErrorException = Nothing
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
-    ''' <summary>Adds a transport invoice layout: its title, a summary with the consignment's notes, the remittance part.</summary>
-    Private Shared Sub AddInvoiceLayout(typConnection As clsConnectionVars, sFormat As String, sTitle As String, dteUpdated As Date)
-        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">" & sTitle & " %InvoiceNo%</LABEL>", "20"}),
-                                          ({"SummaryDetails", "<LABEL X=""10"" Y=""100"" WIDTH=""190"" HEIGHT=""6"">Notes %CRMNotes% total %TotalAmount%</LABEL>", "20"}),
-                                          ({"RemittanceDetails", "<LABEL X=""10"" Y=""200"" WIDTH=""190"" HEIGHT=""6"">Remit %InvoiceNo%</LABEL>", "20"}),
-                                          ({"DocumentFooter", "</REPORT>", "10"})}
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES (@Format, @Code, @Code, @Layout, @Height, @Updated)",
-                                    New Hashtable From {{"@Format", sFormat}, {"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}, {"@Updated", dteUpdated}}))
-        Next
     End Sub
 
     ''' <summary>A saved invoice of one consignment, which has two notes (a line framed in asterisks is not printed). Returns the invoice's ID.</summary>
@@ -306,14 +299,15 @@ Public Class AreaPrintTests
     Public Sub ADetailedTransportInvoicePreviewsItsConsignmentNotesAndRemittance()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lInvoiceID As Long = SavedTransportInvoice(typConnection)
-        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT_DETAIL", "Invoice", Now)
         Dim bShown As Boolean
         Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lInvoiceID, typConnection), bShown)
 
         Assert.True(bShown)
-        Assert.Contains("Invoice INV0001", sMarkup)
-        Assert.Matches("Notes Call before delivery\s+total \S*110\.00", sMarkup)
-        Assert.Contains("Remit INV0001", sMarkup)
+        ' The shipped detailed layout: the invoice number, the consignment's notes and total, the remittance slip.
+        Assert.Contains(">INV0001<", sMarkup)
+        Assert.Matches(">Call before delivery\s*<", sMarkup)
+        Assert.Matches(">Total \S*110\.00<", sMarkup)
+        Assert.Contains(" INV0001<", sMarkup)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -322,15 +316,17 @@ Public Class AreaPrintTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lInvoiceID As Long = SavedTransportInvoice(typConnection)
         ' The plain layout is older than the detailed one, which is kept (shared) once read.
-        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT", "Tax invoice", #1/1/2026#)
-        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT_DETAIL", "Detailed invoice", Now)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [LastUpdated] = @Date WHERE [Param] = 'INVOICE_PRINTING_FORMAT'", New Hashtable From {{"@Date", #1/1/2026#}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [LastUpdated] = @Date WHERE [Param] = 'INVOICE_PRINTING_FORMAT_DETAIL'", New Hashtable From {{"@Date", Now}}))
         Dim bShown As Boolean
         Dim sMarkup As String = PreviewMarkup(typConnection, Sub()
                                                                  clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lInvoiceID, typConnection)
                                                                  clsTMSInvoicePrint_Detail.PrintInvoice(lInvoiceID, typConnection)
                                                              End Sub, bShown)
 
-        Assert.Matches("(?s)^[^<]*<REPORT.*Detailed invoice INV0001.*</REPORT>\s*<REPORT.*Tax invoice INV0001", sMarkup)
+        ' The detailed layout's summary carries the consignment's notes, the plain one's does not.
+        Assert.Matches("(?s)^[^<]*<REPORT.*>INV0001<.*Call before delivery.*</REPORT>\s*<REPORT.*>INV0001<", sMarkup)
+        Assert.DoesNotContain("Call before delivery", sMarkup.Substring(sMarkup.LastIndexOf("<REPORT")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -199,7 +199,8 @@ Public Class CustomerOrderTests
         clsCustomerOrderPickSlip.PrintDespatchDocket(typOrder.ID, typConnection, sPDFOutputPath:=sFile)
 
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFile), 0, 4))
+        ' The shipped layout puts the order number alone at the top right of the docket.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFile)(0), 150, 10, 50, 7))
         IO.File.Delete(sFile)
     End Sub
 

@@ -160,7 +160,6 @@ Public Class FinanceRoundSevenTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim lDebtorIDs As Long() = {"D007", "D008"}.Select(Function(s) TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES (@p0, 'Store', 60)", s)).ToArray()
-        OrderFinancePrintTests.AddSectionLayout(typConnection, "DEBTOR_ACCOUNT_PRINTINGFORMAT", "Statement %DebtorNo% %DebtorName%", "%DocumentNo%")
         Dim prtBatch As New clsDebtorAccountPrint(typConnection)
         Dim lstDone As New List(Of Integer)
         Dim iJobs As Integer = 0

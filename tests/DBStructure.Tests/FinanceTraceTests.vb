@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>Finance, round 7b: the todo calls the area's tests did not run under a trace (a bulk payment committed, a remittance advice e-mail's PDF); on the stand-in database.</summary>
 Public Class FinanceTraceTests
 
@@ -32,10 +30,6 @@ Public Class FinanceTraceTests
         For Each lHeaderID In {lPaymentID, lPaymentID, lPaymentID + 1}
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [PaymentReference]) VALUES (@ID, 'INV')", New Hashtable From {{"@ID", lHeaderID}}))
         Next
-        ' The advice layout: one page a line of the payment it is handed.
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "REMITTANCE_ADVICE_PRINT", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""/><BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""50""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">PaymentReference</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [PaymentReference] FROM [FMS_CreditorPaymentsLines] WHERE [CreditorPaymentsHeaderID] = %PaymentID%<|END|>"}, typConnection))
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "FinanceTraceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(sFolder)
         Try
@@ -43,7 +37,13 @@ Public Class FinanceTraceTests
 
             Assert.Equal("RA_P55.pdf", Assert.Single(lstAttachments).Name)
             lstAttachments(0).Dispose()
-            Assert.Equal(2, Regex.Matches(File.ReadAllText(sFolder & "RA_P55.pdf", System.Text.Encoding.GetEncoding(28591)), "/Type\s*/Page(?![s\w])").Count)
+            ' On the shipped layout: the payment's number at the top right, a row under the header for each of its two lines
+            ' (from 50 mm down, 6 mm a row) and none for the other payment's line.
+            Dim bmpPage As Drawing.Bitmap = Assert.Single(PrintedPage.PdfPages(sFolder & "RA_P55.pdf"))
+            Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 50, 7))
+            Assert.True(PrintedPage.HasInk(bmpPage, 10, 50, 40, 5))
+            Assert.True(PrintedPage.HasInk(bmpPage, 10, 56, 40, 5))
+            Assert.False(PrintedPage.HasInk(bmpPage, 10, 62, 40, 5))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             Directory.Delete(sFolder, True)

@@ -20,7 +20,7 @@ Public Class LookupRoundSevenTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""5"" Y=""1"" WIDTH=""150"" HEIGHT=""6"">%InvoiceNo% credits %CreditInvoiceNo%</LABEL></HEADER>"}),
-                                          ({"DebtorHeader", "<LABEL X=""5"" Y=""%LineYPlus%"" WIDTH=""150"" HEIGHT=""6"">For %DebtorCode% %DebtorDesc%</LABEL>"}),
+                                          ({"DebtorHeader", "<BODY><LABEL X=""5"" Y=""%LineYPlus%"" WIDTH=""150"" HEIGHT=""6"">For %DebtorCode% %DebtorDesc%</LABEL></BODY>"}),
                                           ({"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}), ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [Active], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', @p0, @p0, @p1, 10, 1, GETDATE())", sSection(0), sSection(1))
         Next

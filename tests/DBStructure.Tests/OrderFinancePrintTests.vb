@@ -46,12 +46,6 @@ Public Class OrderFinancePrintTests
         Return sMarkup
     End Function
 
-    ''' <summary>A Param row of a print layout: its section Code, markup in TextField4 and height in NumField1.</summary>
-    Private Shared Sub AddLayout(typConnection As clsConnectionVars, sParam As String, sCode As String, sMarkup As String, Optional iHeight As Integer = 10)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [Active], [LastUpdated]) VALUES (@Param, @Code, @Code, @Markup, @Height, 1, @Now)",
-                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Markup", sMarkup}, {"@Height", iHeight}, {"@Now", Now}}))
-    End Sub
-
     Private Shared Function Label(sText As String) As String
         Return "<LABEL X=""5"" Y=""1"" WIDTH=""150"" HEIGHT=""6"">" & sText & "</LABEL>"
     End Function
@@ -75,11 +69,12 @@ Public Class OrderFinancePrintTests
     Public Sub PickSlipIsPreviewedWithItsOrderAndCountedAndABatchIsAskedForItsPrinter()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
         Dim lstOrders As List(Of Long) = AddTwoCustomerOrders(typConnection)
-        AddLayout(typConnection, "CUSTOMER_PICK_SLIP", "Document Header", Label("%DocumentTitle% %OrderNo% %CustRef% printed %PrintCount%"), 20)
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintCustomerOrderPickSlip(lstOrders(0), typConnection))
 
-        Assert.Contains("Picking Slip CO000001 PO-900 printed 0", sMarkup)
+        ' The shipped layout gives the title and the order number each a label of its own.
+        Assert.Contains(">Picking Slip<", sMarkup)
+        Assert.Contains(">CO000001<", sMarkup)
         ' The batch builds both orders' pages and asks for the printer; the dialog is cancelled.
         Dim lstShown As New List(Of String)
         Assert.Null(RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintBatchCustomerOrders(lstOrders, typConnection), lstShown))
@@ -93,7 +88,6 @@ Public Class OrderFinancePrintTests
     Public Sub DespatchDocketsOfABatchAreCountedWhenThePrinterIsMissing()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
         Dim lstOrders As List(Of Long) = AddTwoCustomerOrders(typConnection)
-        AddLayout(typConnection, "CUSTOMER_PICK_SLIP", "Document Header", Label("%DocumentTitle% %OrderNo%"), 20)
 
         Assert.Null(RunPrint(typConnection, Sub() clsCustomerOrderPickSlip.PrintBatchDespatchDocket(lstOrders, typConnection, New Drawing.Printing.PrinterSettings)))
 
@@ -117,26 +111,12 @@ Public Class OrderFinancePrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>A layout of the four sections DocumentHeader (sTitle), LineDetail (sLine), PageFooter and DocumentFooter (the total).</summary>
-    Friend Shared Sub AddSectionLayout(typConnection As clsConnectionVars, sParam As String, sTitle As String, sLine As String)
-        Dim colSections As New Dictionary(Of String, String) From {
-            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label(sTitle) & "</HEADER>"},
-            {"LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""100"" HEIGHT=""6"">" & sLine & "</LABEL>"},
-            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
-            {"DocumentFooter", "<FOOTER HEIGHT=""10"">" & Label("Total %TotalAmount%") & "</FOOTER></REPORT>"}}
-        For Each kvp In colSections
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES (@Param, @Code, @Code, @Section, 10, 297, 1, GETDATE())",
-                   New Hashtable From {{"@Param", sParam}, {"@Code", kvp.Key}, {"@Section", kvp.Value}}))
-        Next
-    End Sub
-
     <Fact>
     Public Sub SalesInvoiceIsPreviewedWithItsOrderAndABatchIsSentToThePrinterChosen()
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
-        AddSectionLayout(typConnection, "SALES_ORD_PRINT_FORMAT", "Invoice %InvoiceNo%", "%Product% %QtyOrd%")
         ' The order's invoice (the order in its NumField1) with its one line.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [NumField1], [DateField1]) VALUES ('INV0042', 12, @OrderID, @Date)", New Hashtable From {{"@OrderID", typOrder.ID}, {"@Date", Today}}))
         Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
@@ -144,8 +124,8 @@ Public Class OrderFinancePrintTests
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.SalesOrderInvoice.PrintInvoice(lInvoiceID, typConnection))
 
-        Assert.Contains("Invoice INV0042", sMarkup)
-        Assert.Contains("PAINT 5.00", sMarkup)
+        Assert.Contains(">INV0042<", sMarkup)
+        Assert.Contains(">PAINT<", sMarkup)
         Assert.Equal(CInt(YesNoType.Yes), CInt(typConnection.dbcConnector.GetDataSet("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Tables(0).Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -164,12 +144,11 @@ Public Class OrderFinancePrintTests
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
-        AddSectionLayout(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "Pro forma %OrderNo%", "%Product% %QtyOrdered%")
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsSalesOrderProFormaInvoice.PrintProFormaInvoice(typOrder.ID, typConnection))
 
-        Assert.Contains("Pro forma SO0001-00", sMarkup)
-        Assert.Contains("WIDGET 5.00", sMarkup)
+        Assert.Contains(">SO0001<", sMarkup)
+        Assert.Contains(">WIDGET<", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -182,7 +161,6 @@ Public Class OrderFinancePrintTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [Reference], [CreditDate]) VALUES ('PC0001', 7, 1, 'Damaged', '2026-09-01')"))
         Dim lCreditID As Long = typConnection.dbcConnector.Identity
         Assert.True(clsPurchaseCreditLine.InsertPurchaseCreditLine(New cls_PurchaseCreditLine With {.LineNumber = "1", .PurchaseCreditID = lCreditID, .ProductID = lProductID, .ProductUOMID = lUOMID, .QtyCredited = 2, .SOHQtyCredited = 24, .UnitCost = 2.5, .LineExtendedCost = 5, .LineTotal = 5}, typConnection))
-        AddSectionLayout(typConnection, "PURCHASE_CREDIT_INVOICE_PRINT_FORMAT", "Credit %InvoiceNo% of %PurchaseCreditNo%", "%Product%")
         ' The credit's invoice (the credit in its NumField1) with its one line.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [TextField1], [CustID], [NumField1], [DateField1]) VALUES ('INV0043', 'PC0001', 7, @CreditID, @Date)", New Hashtable From {{"@CreditID", lCreditID}, {"@Date", Today}}))
         Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
@@ -190,8 +168,9 @@ Public Class OrderFinancePrintTests
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.PurchaseCreditInvoice.PrintInvoice(lInvoiceID, typConnection))
 
-        Assert.Contains("Credit INV0043 of PC0001", sMarkup)
-        Assert.Contains("GLOVES", sMarkup)
+        Assert.Contains(">INV0043<", sMarkup)
+        Assert.Contains(">PC0001<", sMarkup)
+        Assert.Contains(">GLOVES<", sMarkup)
         Assert.Equal(CInt(YesNoType.Yes), CInt(typConnection.dbcConnector.GetDataSet("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Tables(0).Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         ' The batch asks for the printer once; with OK its pages go to a printer this machine lacks.
@@ -212,11 +191,11 @@ Public Class OrderFinancePrintTests
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES (@No, @Name, 60)", New Hashtable From {{"@No", "D00" & (7 + i)}, {"@Name", "Store " & (7 + i)}}))
             lDebtorIDs(i) = typConnection.dbcConnector.Identity
         Next
-        AddSectionLayout(typConnection, "DEBTOR_ACCOUNT_PRINTINGFORMAT", "Statement %DebtorNo% %DebtorName%", "%DocumentNo%")
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorAccountPrint.PrintDebtorAccount(lDebtorIDs(0), lPeriodID, typConnection))
 
-        Assert.Contains("Statement D007 Store 7", sMarkup)
+        ' The shipped layout names the debtor under the company's details.
+        Assert.Matches(">D007\s+Store 7\s", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         ' The batch hands each job's pages and the printer to its caller.
         Dim pstPrinter As New Drawing.Printing.PrinterSettings
@@ -227,7 +206,7 @@ Public Class OrderFinancePrintTests
         Dim typJob As clsDebtorAccountPrint.StatementPrintProcessedArg = Assert.Single(lstJobs)
         Assert.Same(pstPrinter, typJob.PrinterSettings)
         Assert.Equal(2, typJob.Pages.Length)
-        Assert.Contains("Statement D008 Store 8", typJob.Pages(1))
+        Assert.Matches(">D008\s+Store 8\s", typJob.Pages(1))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -239,10 +218,6 @@ Public Class OrderFinancePrintTests
         Dim lPaymentID As Long = typConnection.dbcConnector.Identity
         Assert.True(clsWithholdingTaxForm.InsertFMS_WithholdingTaxForm(New cls_FMS_WithholdingTaxForm With {.WTFormNumber = "WT0001", .RefType = eWTReferenceType.Prompt_Payment, .RefID = lPaymentID, .TaxID = "0105551234567"}, typConnection))
         Dim lFormID As Long = clsWithholdingTaxForm.GetFMS_WithholdingTaxForm(eWTReferenceType.Prompt_Payment, lPaymentID, typConnection).ID
-        For Each kvp In New Dictionary(Of String, String) From {{"DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label("%FormNo% %WrName% %WrTaxID1%%WrTaxID13% to %WdName% %WdTaxID1%%WdTaxID13%") & "</HEADER>"},
-                                                                {"LINE_DETAILS", ""}, {"DOCUMENT_FOOTER", "<FOOTER HEIGHT=""10"">" & Label("%TotalTaxWords%") & "</FOOTER></REPORT>"}}
-            AddLayout(typConnection, "WTAX_PRINTFORMAT", kvp.Key, kvp.Value)
-        Next
         ' The total tax is written in words, from this database's words (a process-wide cache).
         TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
         TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
@@ -250,37 +225,46 @@ Public Class OrderFinancePrintTests
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsWithholdingTaxForm.PrintWithholdingTaxForm(lFormID, typConnection))
 
-        Assert.Contains("WT0001 Acme Logistics 07 to Somchai Transport 07", sMarkup)
-        Assert.Contains("Zero Dollars and Zero Cents", sMarkup)
+        Assert.Contains(">WT0001<", sMarkup)
+        Assert.Contains(">Acme Logistics<", sMarkup)
+        Assert.Contains(">Somchai Transport<", sMarkup)
+        Assert.Contains(">Zero Dollars and Zero Cents<", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
     <Fact>
     Public Sub BankReconciliationIsPreviewedInTheReportOfItsKind()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typConnection As clsConnectionVars = PrintLayoutsOrdersFinanceTests.SignIn(TestDatabase.Connect())
+        ' The bank's reconciliation (of bank account CBA) and the GL account's (of GL account 1-1000).
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankAccount] ([Code], [AccountName]) VALUES ('CBA', 'Acme Operating')"))
+        Dim lBankAccountID As Long = typConnection.dbcConnector.Identity
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Account] ([GL_AccountNo]) VALUES ('1-1000')"))
+        Dim lGLAccountID As Long = typConnection.dbcConnector.Identity
         Dim lRecIDs(1) As Long
         For i As Integer = 0 To 1
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankReconciliation] ([StatementNo], [ClosingBalance], [GLAccountID]) VALUES (@No, 1250, @GLAccountID)", New Hashtable From {{"@No", "ST000" & (i + 1)}, {"@GLAccountID", i * 5}}))
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_BankReconciliation] ([StatementNo], [ClosingBalance], [BankAccountID], [GLAccountID]) VALUES (@No, 1250, @BankAccountID, @GLAccountID)",
+                                                           New Hashtable From {{"@No", "ST000" & (i + 1)}, {"@BankAccountID", If(i = 0, lBankAccountID, 0)}, {"@GLAccountID", If(i = 0, 0, lGLAccountID)}}))
             lRecIDs(i) = typConnection.dbcConnector.Identity
         Next
-        ' A bank's reconciliation and a GL account's each have their own report; only the bank's is kept here.
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "FMS_BankReconciliation", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20"">" & Label("%StatementNo% %ClosingBalance%") & "</HEADER><FOOTER HEIGHT=""5""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [StatementNo], [ClosingBalance] FROM [FMS_BankReconciliation] WHERE [ID] = %BankReconciliationID%<|END|>"}, typConnection))
-        Dim lstShown As New List(Of String)
+        Dim lstPages As New List(Of Drawing.Bitmap)
 
         ' The print keeps this database's reconciliation lookups for the process; they are dropped after it.
         Try
             For Each lRecID As Long In lRecIDs
-                RunPrint(typConnection, Sub() clsBankReconciliation.PrintBankReconciliation(lRecID, typConnection), lstShown)
+                lstPages.AddRange(PrintLayoutsOrdersFinanceTests.PreviewedPages(Sub() clsBankReconciliation.PrintBankReconciliation(lRecID, typConnection)))
             Next
         Finally
             FinanceRoundSixTests.ForgetBankRecLookups()
         End Try
 
-        ' The bank's is previewed (the preview has no title); the GL account's asks for its own report, which is not there.
-        Assert.Equal({""}, lstShown)
+        ' Each is previewed with its statement number; under it the bank's report names the bank account and the GL
+        ' account's the GL account, which each reconciliation has only of its own kind.
+        Assert.Equal(2, lstPages.Count)
+        For Each bmpPage In lstPages
+            Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(bmpPage, 150, 10, 50, 7))
+            Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(bmpPage, 10, 22, 60, 5))
+        Next
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -292,12 +276,13 @@ Public Class OrderFinancePrintTests
         Dim lProductID As Long = typConnection.dbcConnector.Identity
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [Serial_Batch], [SOHQty]) VALUES (@ProductID, 1, 'L7', 24)", New Hashtable From {{"@ProductID", lProductID}}))
         Dim lBatchBinID As Long = typConnection.dbcConnector.Identity
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "prod_receiptlabels_alt", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40"">" & Label("%ProductCode% %ProductDesc% %Batch% %Quantity%") & "</HEADER><FOOTER HEIGHT=""5""/></REPORT>"}, typConnection))
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsPOReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection))
 
-        Assert.Contains("PAINT White paint L7 24", sMarkup)
+        Assert.Contains(">PAINT<", sMarkup)
+        Assert.Contains(">White paint<", sMarkup)
+        Assert.Contains(">Batch L7<", sMarkup)
+        Assert.Contains(">Qty 24.000<", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -317,7 +302,6 @@ Public Class OrderFinancePrintTests
     Public Sub BulkPickSlipIsSentToItsSystemPrinter()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lSlipID As Long = AddBulkSlipWithAnOrder(typConnection)
-        AddLayout(typConnection, "BULK_PICKSLIP_PRINTING_FORMAT", "Document Header", Label("Bulk %SlipNumber%"), 20)
 
         RunPrint(typConnection, Sub() clsCustOrderBulkPickSlip.PrintBulkPickSlipToPrinter(typConnection, lSlipID, EnumPrintRequestDocumentType.CustOrderBulkPickSlip))
 
@@ -330,19 +314,16 @@ Public Class OrderFinancePrintTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
         Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20"">" & Label("Invoice %InvoiceNo%") & "</HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
-        Dim lstShown As New List(Of String)
+        PrintLayoutsOrdersFinanceTests.SignIn(typConnection)
 
-        RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection), lstShown)
+        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsOrdersFinanceTests.PreviewedPages(Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection))
 
-        ' The preview (it has no title) came, and the invoice is marked printed.
-        Assert.Equal({""}, lstShown)
+        ' The preview shows the invoice number where the shipped layout puts it, and the invoice is marked printed.
+        Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(Assert.Single(lstPages), 150, 10, 50, 7))
         Assert.Equal(CInt(YesNoType.Yes), CInt(typConnection.dbcConnector.GetDataSet("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Tables(0).Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         ' The batch asks for the printer once; with OK the invoice goes to a printer this machine lacks.
-        lstShown.Clear()
+        Dim lstShown As New List(Of String)
         RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintBatchInvoices(New Dictionary(Of Long, String) From {{lInvoiceID, "INV0001"}}, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection),
                  lstShown, Windows.Forms.DialogResult.OK)
         Assert.Equal({"Print"}, lstShown)

@@ -65,9 +65,6 @@ Public Class PrintJobsTests
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [Amount], [PaymentRef], [PaymentDate], [DateEntered], [Notes], [DDEFT_BankAccountName], [DDEFTBSB], [DDEFTAccountNo], [DDEFTLodgementReference], [TaxID], [CompBranch]) VALUES ('PP0001', 'Quick Plumbing', 1, '000100', '2026-03-12', '2026-03-12', '', '', '', '', '', '', '')"))
         Dim lPaymentID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPaymentLine] ([PromptPaymentID], [Reference], [Description], [Amount], [GSTAmount], [InvoiceDate]) VALUES (@ID, 'INV 55', 'Washer', 1, 0, '2026-03-10')", New Hashtable From {{"@ID", lPaymentID}}))
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Payment %PromptPaymentNo% %PayeeName%</LABEL>", 20, 100)
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "InvoiceLineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Reference% %Description%</LABEL>", 8)
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
         AddNumberWords(typConnection)
         Return lPaymentID
     End Function
@@ -78,15 +75,14 @@ Public Class PrintJobsTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
         Dim lInvoiceID As Long = dbc.Identity
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %InvoiceNo%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
         Dim sFolder As String = NewFolder()
 
         ' No designed form is set up, so the invoice goes to the manual invoice printout (clsManualInvoicePrint).
         Assert.True(clsEmail_Invoice.PrintSingleInvoice(lInvoiceID, enumICSFormsReportItem.Fin_DebtorManualInvoice, sFolder, "INV0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "INV0001.pdf"))
+        ' The shipped layout puts the invoice number alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV0001.pdf")(0), 150, 10, 50, 7))
         Assert.Equal(1, CInt(dbc.GetDataSet("SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
@@ -96,18 +92,17 @@ Public Class PrintJobsTests
     Public Sub ACashReceiptPrintsToPdfWithItsDebtorAndLines()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim lReceiptID As Long = SeedCashReceipt(typConnection)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% %DebtorName% %PaymentMethod% %TotalAmount%</LABEL>", 20, 100)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo% %Amount%</LABEL>", 8)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalAmountWords%</LABEL></REPORT>", 10)
         AddNumberWords(typConnection)
         Dim sFolder As String = NewFolder()
 
         Assert.True(clsPrintCashReceipt.PrintCashReceiptToPDF(lReceiptID, sFolder, "RC0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "RC0001.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "RC0001.pdf")(0), 150, 10, 50, 7))
         Dim sPages() As String = New clsPrintCashReceipt(clsCashReceipt.GetCashReceiptDetail(lReceiptID, typConnection), typConnection).PrintDocument(False)
-        Assert.Contains(">Receipt RC0001 Acme Stores EFT ", sPages(0))
-        Assert.Contains(">INV0001 ", sPages(0))
+        Assert.Contains(">RC0001<", sPages(0))
+        Assert.Contains(">Acme Stores<", sPages(0))
+        Assert.Contains(">INV0001<", sPages(0))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -142,14 +137,12 @@ Public Class PrintJobsTests
         typQuote.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 12.5}}
         typQuote.SalesOrderExtraCharges = {}
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %OrderNo% %CustomerName%</LABEL>", 20, 100)
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %QtyOrdered%</LABEL>", 8)
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
         Dim sFolder As String = NewFolder()
 
         Assert.True(clsSalesQuotePrint.PrintQuoteToPDF(typQuote.ID, sFolder, "SQ0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "SQ0001.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "SQ0001.pdf")(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -189,9 +182,11 @@ Public Class PrintJobsTests
         Assert.True(clsPrintPromptPayment.PrintPromptPaymentToPDF(lPaymentID, sFolder, "PP0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "PP0001.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PP0001.pdf")(0), 150, 10, 50, 7))
         Dim sPages() As String = New clsPrintPromptPayment(clsPromptPayment.GetFMS_PromptPayment(lPaymentID, typConnection, True), typConnection).PrintDocument(False)
-        Assert.Contains(">Payment PP0001 Quick Plumbing<", sPages(0))
-        Assert.Contains(">INV 55 Washer<", sPages(0))
+        Assert.Contains(">PP0001<", sPages(0))
+        Assert.Contains(">Quick Plumbing<", sPages(0))
+        Assert.Contains(">INV 55<", sPages(0))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -344,28 +339,26 @@ Public Class PrintJobsTests
         Dim lDebtorID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [TotalAmount]) VALUES ('RC0001', '', '', '2026-03-15', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))
         Dim lReceiptID As Long = dbc.Identity
-        For Each sInvoiceNo As String In {"INV0001", "INV0002", "INV0003"}
+        ' One line more than a page of the shipped layout holds (297 less a header of 50 and a footer of 25 leaves 37 lines of 6).
+        For Each sInvoiceNo As String In Enumerable.Range(1, 38).Select(Function(i) "INV" & i.ToString("0000"))
             Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES (@No, '2026-03-10', @DebtorID, 1)", New Hashtable From {{"@No", sInvoiceNo}, {"@DebtorID", lDebtorID}}))
             Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocTypeID, @InvoiceID, 1)",
                                     New Hashtable From {{"@ReceiptID", lReceiptID}, {"@DocTypeID", lInvoiceDocTypeID}, {"@InvoiceID", dbc.Identity}}))
         Next
-        ' A page of 50: the header takes 20 and a footer 10, which leaves room for two lines of 8.
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""50""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% page %PageNo% of %NumPages%</LABEL>", 20, 50)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo%</LABEL>", 8)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "PageFooter", "<LABEL X=""10"" Y=""40"" WIDTH=""150"" HEIGHT=""6"">continued</LABEL></REPORT>", 10)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""40"" WIDTH=""150"" HEIGHT=""6"">%TotalAmountWords%</LABEL></REPORT>", 10)
         AddNumberWords(typConnection)
 
         Dim sPages() As String = New clsPrintCashReceipt(clsCashReceipt.GetCashReceiptDetail(lReceiptID, typConnection), typConnection).PrintDocument(False)
 
         Assert.Equal(2, sPages.Length)
-        Assert.Contains(">Receipt RC0001 page 1 of 2<", sPages(0))
-        Assert.Contains(">INV0002<", sPages(0))
-        Assert.DoesNotContain(">INV0003<", sPages(0))
-        Assert.Contains(">continued<", sPages(0))
-        Assert.Contains(">Receipt RC0001 page 2 of 2<", sPages(1))
-        Assert.Contains(">INV0003<", sPages(1))
-        Assert.DoesNotContain(">continued<", sPages(1))
+        Assert.Contains(">RC0001<", sPages(0))
+        Assert.Contains(">Page 1 of 2<", sPages(0))
+        Assert.Contains(">INV0037<", sPages(0))
+        Assert.DoesNotContain(">INV0038<", sPages(0))
+        Assert.Contains(">Continued<", sPages(0))
+        Assert.Contains(">RC0001<", sPages(1))
+        Assert.Contains(">Page 2 of 2<", sPages(1))
+        Assert.Contains(">INV0038<", sPages(1))
+        Assert.DoesNotContain(">Continued<", sPages(1))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -172,24 +172,16 @@ Public Class PurchaseOrderDetailsTests
         Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
         Dim lCreditID As Long = Insert(typConnection, "INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID], [WarehouseID], [Reference], [CreditDate]) VALUES ('PC0001', 7, 1, 'Damaged', @Date)", New Hashtable From {{"@Date", New Date(2026, 9, 1)}})
         Assert.True(clsPurchaseCreditLine.InsertPurchaseCreditLine(New cls_PurchaseCreditLine With {.LineNumber = "1", .PurchaseCreditID = lCreditID, .ProductID = lProductID, .ProductUOMID = lUOMID, .QtyCredited = 2, .SOHQtyCredited = 24, .UnitCost = 2.5, .LineExtendedCost = 5, .LineTotal = 5}, typConnection))
-        Dim colSections As New Dictionary(Of String, String) From {
-            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Credit %CreditNo%</LABEL></HEADER>"},
-            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product%</LABEL>"},
-            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
-            {"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}}
-        For Each kvp In colSections
-            Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES ('PURCHASE_CREDIT_INVOICE_PRINT_FORMAT', @Code, @Code, @Section, 10, 297, 1, GETDATE())",
-                   New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}})
-        Next
         Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
         IO.Directory.CreateDirectory(sFolder)
         ' The credit's invoice (the credit in its NumField1) with its one line.
-        Dim lInvoiceID As Long = Insert(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([CustID], [NumField1], [DateField1]) VALUES (7, @CreditID, @Date)", New Hashtable From {{"@CreditID", lCreditID}, {"@Date", Today}})
+        Dim lInvoiceID As Long = Insert(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [TextField1], [CustID], [NumField1], [DateField1]) VALUES ('INV0043', 'PC0001', 7, @CreditID, @Date)", New Hashtable From {{"@CreditID", lCreditID}, {"@Date", Today}})
         Insert(typConnection, "INSERT INTO [FMS_InvoiceLines] ([InvoiceHeaderID], [NumField4]) VALUES (@InvoiceID, 2)", New Hashtable From {{"@InvoiceID", lInvoiceID}})
 
         Assert.True(clsDebtorInvoicePrinting.PurchaseCreditInvoice.PrintInvoicePDF(lInvoiceID, sFolder, "PC0001.pdf", typConnection))
 
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "PC0001.pdf"), 0, 4))
+        ' The shipped layout puts the invoice number alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PC0001.pdf")(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

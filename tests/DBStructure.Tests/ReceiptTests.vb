@@ -101,7 +101,8 @@ Public Class ReceiptTests
         Assert.True(clsDebtorAccountPrint.PrintDebtorAccountToPDF(lDebtorID, lPeriodID, sFolder, "D007.pdf", typConnection))
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.True(File.Exists(sFolder & "D007.pdf"))
+        ' The shipped layout heads the debtor's lines with its number and name, under the column titles.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "D007.pdf")(0), 10, 60, 40, 5))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -88,23 +88,14 @@ Public Class SalesDespatchTests
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SaveOrder(typConnection, lProductID, lCartonID, 5)
-        ' The layout's sections: XML in TextField4, the section's height in NumField1 and the page's in NumField2.
-        Dim colSections As New Dictionary(Of String, String) From {
-            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL></HEADER>"},
-            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product% %QtyOrdered% %LineTotal%</LABEL>"},
-            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
-            {"DocumentFooter", "<FOOTER HEIGHT=""10""><LABEL X=""10"" Y=""2"" WIDTH=""150"" HEIGHT=""6"">%TotalAmount%</LABEL></FOOTER></REPORT>"}}
-        For Each kvp In colSections
-            Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', @Code, @Code, @Section, 10, 297, 1, GETDATE())",
-                   New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}})
-        Next
         Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
         IO.Directory.CreateDirectory(sFolder)
 
         Assert.True(clsSalesOrderProFormaInvoice.PrintProFormaInvoiceToPDF(typOrder.ID, sFolder, "SO0001.pdf", typConnection), typConnection.chlHandler.GetMessageHistory())
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "SO0001.pdf"), 0, 4))
+        ' The shipped layout puts the pro forma's number (the order's, none being reserved) alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "SO0001.pdf")(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -143,25 +134,17 @@ Public Class SalesDespatchTests
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim typOrder As cls_SalesOrder = SaveOrder(typConnection, lProductID, lCartonID, 5)
-        Dim colSections As New Dictionary(Of String, String) From {
-            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %OrderNo%</LABEL></HEADER>"},
-            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%Product% %QtyShipped%</LABEL>"},
-            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
-            {"DocumentFooter", "<FOOTER HEIGHT=""10""><LABEL X=""10"" Y=""2"" WIDTH=""150"" HEIGHT=""6"">%TotalAmount%</LABEL></FOOTER></REPORT>"}}
-        For Each kvp In colSections
-            Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [Active], [LastUpdated]) VALUES ('SALES_ORD_PRINT_FORMAT', @Code, @Code, @Section, 10, 297, 1, GETDATE())",
-                   New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}})
-        Next
         Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
         IO.Directory.CreateDirectory(sFolder)
         ' The sales invoice of the order (its NumField1) to customer 12, one line of 5 cartons, handed over as a caller that holds it does.
-        Dim typInvoice As New cls_FMS_InvoiceHeader With {.NumField1 = typOrder.ID, .CustID = 12, .DateField1 = Today,
+        Dim typInvoice As New cls_FMS_InvoiceHeader With {.InvoiceNo = "INV0001", .NumField1 = typOrder.ID, .CustID = 12, .DateField1 = Today,
             .InvoiceLines = {New cls_FMS_InvoiceLines With {.NumField4 = 5, .NumField9 = 12.5, .InvoiceSublines = {}}}}
 
         Assert.NotNull(New clsSalesOrderPrint().PrintInvoicePDF(0, sFolder, "INV1.pdf", typConnection, typInvoice))
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "INV1.pdf"), 0, 4))
+        ' The shipped layout puts the invoice number alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV1.pdf")(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

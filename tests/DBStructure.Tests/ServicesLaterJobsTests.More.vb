@@ -41,11 +41,6 @@ Partial Public Class ServicesLaterJobsTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Remittance, "MAILMERGE_REMITTANCE", "Remittance <<PAYMENTNO>>", "RA_<<PAYMENTNO>>")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
         Dim lPaymentID As Long = Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [CreditorID], [BatchReferenceNo]) VALUES ('PAY-8', @p0, '')", lCreditorID)
-        ' The advice's stored layout: one row a payment, found by the %PaymentID% the print hands it.
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "REMITTANCE_ADVICE_PRINT", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Remittance advice</LABEL></HEADER>" &
-                      "<BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">PaymentNo</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [PaymentNo] FROM [FMS_CreditorPaymentsHeader] WHERE [ID] = %PaymentID%<|END|>"}, typConnection))
         Assert.True(New clsEmailLog.Remittance(typConnection).EmailRemittance(New List(Of Long) From {lPaymentID}))
         Dim objLog As New clsEmailLog(typConnection)
         Assert.True(objLog.CreateOutstandingEmail())
@@ -56,7 +51,8 @@ Partial Public Class ServicesLaterJobsTests
         Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
         Assert.Equal({"RA_PAY-8.pdf"}, lstAttachments.Select(Function(a) a.Name).ToArray)
         lstAttachments.ForEach(Sub(a) a.Dispose())
-        Assert.StartsWith("%PDF", File.ReadAllText(sOutput & "RA_PAY-8.pdf"))
+        ' On the shipped layout, the payment's number alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sOutput & "RA_PAY-8.pdf")(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub

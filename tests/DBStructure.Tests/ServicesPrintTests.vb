@@ -72,21 +72,22 @@ Partial Public Class ServicesPrintTests
                                     New Hashtable From {{"@No", oReceipt.No}, {"@DebtorID", lDebtorID}, {"@Method", oReceipt.Method}, {"@Amount", oReceipt.Amount}, {"@Cheque", oReceipt.Cheque}}))
             lReceipts.Add(dbc.Identity)
         Next
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%CompanyName% %BSBNo% %AccountNo% %AccountName%</LABEL>", 40)
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "LINE_DETAIL", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ChequeNo% %Drawer% %Bank% %Amount%</LABEL>", 8)
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "LINES_FOOTER", "<LINE X1=""10"" Y1=""%LineY1%"" X2=""200"" Y2=""%LineY1%""/>", 2)
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "TOTALS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">Cheques %TotalCheques% Cash %TotalCash% All %TotalReceipts%</LABEL>", 25)
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsBankDepositPrint.PrintBankDeposit(lReceipts.ToArray(), lAccountID, True, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Acme Logistics Pty Ltd 062-000 1234 5678 Acme Operating<", sPage)
-        Assert.Contains(">000451 J Smith Westpac " & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & "<", sPage)
-        Assert.Contains(">Cheques " & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & " Cash " & typConnection.mlpProcessor.FormatNumber(30.0, "Currency") & " All " & typConnection.mlpProcessor.FormatNumber(150.0, "Currency") & "<", sPage)
-        Assert.Contains(">1/1<", sPage)
+        ' The shipped layout: the account, a row a cheque and the totals of cheques, cash and all.
+        Assert.Contains(">Acme Operating<", sPage)
+        Assert.Contains(">062-000 1234 5678<", sPage)
+        Assert.Contains(">000451<", sPage)
+        Assert.Contains(">J Smith Westpac<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & "<", sPage)
+        Assert.Contains(">Cheques " & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & "<", sPage)
+        Assert.Contains(">Cash " & typConnection.mlpProcessor.FormatNumber(30.0, "Currency") & "<", sPage)
+        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(150.0, "Currency") & "<", sPage)
+        Assert.Contains(">Page 1 of 1<", sPage)
         ' The user confirmed the deposit: it is numbered and both receipts point at it.
         Dim dtbDeposit As DataTable = dbc.GetDataTable("SELECT [ID], [DepositNo], [BankAccountID] FROM [FMS_BankDeposit]")
         Assert.Equal("DEP0001", CStr(Assert.Single(dtbDeposit.Rows)("DepositNo")))
@@ -99,14 +100,10 @@ Partial Public Class ServicesPrintTests
         Assert.EndsWith(" clsBankDepositPrint_2: DEP0001", sMessages(1))
     End Sub
 
-    ''' <summary>The manual invoice layout and one invoice of it; returns the invoice's ID.</summary>
+    ''' <summary>A manual invoice (printed on the shipped TMS_ManualInvoice layout); returns its ID.</summary>
     Private Shared Function AddManualInvoice(typConnection As clsConnectionVars) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
-        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %InvoiceNo%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
-        Return lInvoiceID
+        Return typConnection.dbcConnector.Identity
     End Function
 
     <Fact>
@@ -114,10 +111,10 @@ Partial Public Class ServicesPrintTests
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lInvoiceID As Long = AddManualInvoice(typConnection)
 
-        Dim iPreviews As Integer
-        PreviewMarkups(Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection), iPreviews)
+        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsOrdersFinanceTests.PreviewedPages(Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection))
 
-        Assert.Equal(1, iPreviews)
+        ' One preview, the invoice number where the shipped layout puts it.
+        Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(Assert.Single(lstPages), 150, 10, 50, 7))
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -302,17 +299,15 @@ Partial Public Class ServicesPrintTests
         typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
         Dim sOrderNo As String = clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection)
         Assert.StartsWith("PO0001", sOrderNo)
-        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Order %OrderNo% by %EnteredByName%</LABEL>", 20, 100)
-        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseOrder.PrintPurchaseOrder(typOrder.ID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Order " & sOrderNo & " by Anna Lee<", sPage)
-        Assert.Contains(">WIDGET " & typConnection.mlpProcessor.FormatNumber(3.0, "Decimal") & "<", sPage)
+        Assert.Contains(">" & sOrderNo & "<", sPage)
+        Assert.Contains(">WIDGET<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(3.0, "Decimal") & "<", sPage)
         Assert.Equal(1, CInt(dbc.GetDataTable("SELECT [PrintedFlag] FROM [PurchaseOrder]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -332,9 +327,10 @@ Partial Public Class ServicesPrintTests
         Dim lRent As Long = AddParamRow(typConnection, "WTAX", "RENT", 0, 0)
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('WTAX_COPYNAMES', 'O', 'Original'), ('WTAX_COPYNAMES', 'C', 'Copy')"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">%FormNo% %WrName% %WrTaxID1%%WrTaxID13% %WdName% [%WdPerID1%] %WdTaxID1%%WdTaxID13% %CopyType%</LABEL>", 40, 297)
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">[%TaxDesc%] %PaymentAmt% %TaxAmt%</LABEL>", 8)
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalTax%</LABEL></REPORT>", 20)
+        ' A layout of its own that shows the tax ID boxes, which the shipped plain layout leaves out.
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">%FormNo% %WrName% %WrTaxID1%%WrTaxID13% %WdName% [%WdPerID1%] %WdTaxID1%%WdTaxID13% %CopyType%</LABEL></HEADER>", 40, 297)
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "LINE_DETAILS", "<BODY><LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">[%TaxDesc%] %PaymentAmt% %TaxAmt%</LABEL></BODY>", 8)
+        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_FOOTER", "<FOOTER><LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalTax%</LABEL></FOOTER></REPORT>", 20)
         Dim typForm As New cls_WTFormPrintDetail With {.FormNo = "WT-9", .WithholderName = "Acme", .WithholderTaxID = "1-2345-67890-12-3", .WithholderAddress = New cls_Address,
             .WithheldName = "Lessor Co", .WithheldType = eWTWithheldType.Other_than_Individual, .WithheldTaxID = "0-1055-12345-67-8", .WithheldAddress = New cls_Address,
             .DatePaid = #3/31/2026#, .TotalTaxAmt = 1, .WTLines = New List(Of cls_FMS_WithholdingTax) From {
@@ -342,7 +338,13 @@ Partial Public Class ServicesPrintTests
                 New cls_FMS_WithholdingTax With {.TaxID = lRent, .PaymentAmount = 20, .WTAmount = 1}}}
 
         Dim iPreviews As Integer
-        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintWTForm.PrintWTForm(typForm, typConnection), iPreviews)
+        Dim lstMarkup As List(Of String)
+        Try
+            lstMarkup = PreviewMarkups(Sub() clsPrintWTForm.PrintWTForm(typForm, typConnection), iPreviews)
+        Finally
+            ' The print keeps this layout for the process; later prints read the shipped one again.
+            PrintLayoutsOrdersFinanceTests.ForgetLayouts(GetType(clsPrintWTForm), "_hstPrintFormats")
+        End Try
 
         Assert.Equal(1, iPreviews)
         Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)

@@ -66,10 +66,11 @@ Public Class ServicesRoundSixTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SubcontractorPayment, "MAILMERGE_SUBCONTRACTOR_PAYMENT", "Payment <<PAYMENTNO>>", "<<CREDITORCODE>>_<<PAYMENTNO>>")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "driver@supplies.test")
         Dim lPaymentID As Long = Add(typConnection, "INSERT INTO [SubcontractorPaymentHeader] ([PaymentNo], [SubcontractorID]) VALUES ('SP-5', @p0)", Add(typConnection, "INSERT INTO [TMS_Subcontractor] ([CreditorID]) VALUES (@p0)", lCreditorID))
-        AddLayout(typConnection, "FMS_RecipientCreatedInvoice", "SELECT [PaymentNo] FROM [SubcontractorPaymentHeader] WHERE [ID] = %SubcontractorPaymentID%", "PaymentNo")
         Assert.True(New clsEmailLog.SubcontractorPayments(typConnection).EmailSubcontractorPayment(lPaymentID, "SP-5"))
 
         Assert.Equal({"SUPP_SP-5.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        ' The shipped layout puts the document's number alone at the top right of the page.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(Path.Combine(sFolder, "out", "SUPP_SP-5.pdf"))(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -81,13 +82,15 @@ Public Class ServicesRoundSixTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SalesOrderQuote, "MAILMERGE_SALES_QUOTE", "Quote <<QUOTENO>>", "Quote_<<QUOTENO>>")
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "buyer@acme.test")
         TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
-        AddPrintFormat(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %OrderNo% %CustomerName%</LABEL>", "DocumentFooter", "</REPORT>")
+        SignInUnderCompany(typConnection)
         Dim typQuote As New cls_SalesOrder With {.OrderDate = #7/1/2026#, .CustomerID = lDebtorID, .CustomerReference = "RFQ-12", .WarehouseID = 4, .SalesOrderLines = {}, .SalesOrderExtraCharges = {},
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
         Assert.True(New clsEmailLog.SalesOrder_Quote(typConnection).EmailSalesOrder_Quote(typQuote.ID, "SQ0001"))
 
         Assert.Equal({"Quote_SQ0001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        ' The shipped layout puts the document's number alone at the top right of the page.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(Path.Combine(sFolder, "out", "Quote_SQ0001.pdf"))(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -102,10 +105,11 @@ Public Class ServicesRoundSixTests
         Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
         Dim lInvoiceTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "INVOICE_RECORD_TYPE", "INVOICE", eInvoiceRecordType.Invoice)
         Dim lInvoiceID As Long = Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [Type_InvCred], [NumField10], [TotalAmount]) VALUES ('INV-9', @p0, @p1, @p2, 110)", lDebtorID, lInvoiceTypeID, lRunTypeID)
-        AddLayout(typConnection, "TMS_ManualInvoice", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %InvoiceID%", "InvoiceNo")
         Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoice(lInvoiceID, "INV-9"))
 
         Assert.Equal({"INV_INV-9.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        ' The shipped layout puts the document's number alone at the top right of the page.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(Path.Combine(sFolder, "out", "INV_INV-9.pdf"))(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -266,13 +270,15 @@ Public Class ServicesRoundSixTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesQuote, "MAILMERGE_SALES_QUOTE", "Pro forma invoice <<ORDERNO>>", "PF_<<DOCUMENTNO>>")
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
         TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
-        AddPrintFormat(typConnection, "SALES_ORD_PRO_FORMA_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL>", "DocumentFooter", "</REPORT>")
+        SignInUnderCompany(typConnection)
         Dim typQuote As New cls_SalesOrder With {.OrderDate = #7/1/2026#, .CustomerID = lDebtorID, .WarehouseID = 4, .SalesOrderLines = {}, .SalesOrderExtraCharges = {},
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
         Assert.True(New clsEmailLog.ProFormaInvoice_SalesQuote(typConnection).EmailProFormaInvoice_SalesQuote(typQuote.ID, "SQ0001"))
 
         Assert.Equal({"PF_SQ0001-00.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        ' The shipped layout puts the document's number alone at the top right of the page.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(Path.Combine(sFolder, "out", "PF_SQ0001-00.pdf"))(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub

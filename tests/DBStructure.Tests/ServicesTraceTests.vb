@@ -19,12 +19,11 @@ Public Class ServicesTraceTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.CreditorInvoice, "MAILMERGE_CREDITOR_INVOICE", "Invoice <<INVOICENO>>", "<<CREDITORCODE>>_<<INVOICENO>>")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
         Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [CreditorID], [PurchaseOrderNo_FreeText]) VALUES ('CI-3', @p0, '')", lCreditorID)
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "FMS_RecipientCreatedInvoice", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">InvoiceNo</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_CreditorInvoice] WHERE [ID] = %InvoiceID%<|END|>"}, typConnection))
         Assert.True(New clsEmailLog.CreditorInvoices(typConnection).EmailCreditorInvoice(lInvoiceID, "CI-3"))
 
         Assert.Equal({"SUPP_CI-3.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        ' The shipped layout puts the document's number alone at the top right of the page.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(Path.Combine(sFolder, "out", "SUPP_CI-3.pdf"))(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -35,12 +34,11 @@ Public Class ServicesTraceTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesOrder, EnumEmailLogDetailRunType.ProFormaInvoice_SalesOrder)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesOrder, "MAILMERGE_SALES_ORDER", "Pro forma invoice <<ORDERNO>>", "PF_<<ORDERNO>>")
         Dim lOrderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO-5', '1', @p0)", EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test"))
-        Dim sInsertSection As String = "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', @p0, @p0, @p1, 20, 100, GETDATE())"
-        TransportLastJobsTests.Add(typConnection, sInsertSection, "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Pro forma %OrderNo%</LABEL>")
-        TransportLastJobsTests.Add(typConnection, sInsertSection, "DocumentFooter", "</REPORT>")
         Assert.True(New clsEmailLog.ProFormaInvoice_SalesOrder(typConnection).EmailProFormaInvoice_SalesOrder(lOrderID, "SO-5"))
 
         Assert.Equal({"PF_SO-5-1.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
+        ' The shipped layout puts the document's number alone at the top right of the page.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(Path.Combine(sFolder, "out", "PF_SO-5-1.pdf"))(0), 150, 10, 50, 7))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
