@@ -14964,7 +14964,7 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], 
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('WTAX_PRINTFORMAT', 'DOCUMENT_FOOTER', 'Document footer', '<FOOTER><LABEL X="10" Y="265">%TotalTaxWords%</LABEL><LABEL X="130" Y="272">%TotalPayment%</LABEL><LABEL X="170" Y="272">%TotalTax%</LABEL><LABEL X="10" Y="285">%CopyType%</LABEL></FOOTER></REPORT>', 35, 0, 0, GETDATE())
 GO
--- The freight invoice (clsTMSInvoicePrint) and its detailed kind (clsTMSInvoicePrint_Detail): the invoice number, customer and date, a row a consignment and under it a row a charge, the GST and total (the detailed kind with the consignment notes), the remittance slip.
+-- The freight invoice (clsTMSInvoicePrint) and its detailed kind (clsTMSInvoicePrint_Detail): the invoice number, customer and date, a row a consignment and under it a row a charge, the GST and total (the detailed kind with the consignment notes), the remittance slip; a credit note the same from its credit sections.
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Tax Invoice</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%InvoiceDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'ConsignmentHeader', 'Consignment header', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL><LABEL X="45" Y="%LineY2%">%ConDate%</LABEL></BODY>', 8, 0, 0, GETDATE())
@@ -14974,6 +14974,16 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'SummaryDetails', 'Summary', '<BODY><LABEL X="130" Y="%LineY1%">GST %TotalGST%</LABEL><LABEL X="130" Y="%LineY5%">Total %TotalAmount%</LABEL></BODY>', 20, 0, 0, GETDATE())
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'RemittanceDetails', 'Remittance', '<BODY><LINE X1="10" Y1="%LineY11%" X2="200" Y2="%LineY11%"/><LABEL X="10" Y="%LineY13%">Remittance %AccountNo% %InvoiceNo%</LABEL><LABEL X="130" Y="%LineY13%">Due %TotalDue%</LABEL></BODY>', 20, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'CreditDocumentHeader', 'Credit note header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Credit Note</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%InvoiceDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'CreditNoteHeader', 'Credit note consignment', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL><LABEL X="45" Y="%LineY2%">%ConDate%</LABEL><LABEL X="80" Y="%LineY2%">%ConCreditHeaderNote%</LABEL></BODY>', 8, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'CreditLineDetail', 'Credit note line', '<BODY><LABEL X="45" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'CreditNoteFooter', 'Credit note consignment total', '<BODY><LABEL X="130" Y="%LineY3%">Total</LABEL><LABEL X="170" Y="%LineY3%">%TotalAmount%</LABEL></BODY>', 8, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'CreditSummaryDetails', 'Credit note summary', '<BODY><LABEL X="130" Y="%LineY1%">GST %TotalGST%</LABEL><LABEL X="130" Y="%LineY5%">Total %TotalAmount%</LABEL></BODY>', 20, 0, 0, GETDATE())
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
 GO
@@ -14988,6 +14998,16 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'SummaryDetails', 'Summary', '<BODY><LABEL X="10" Y="%LineY1%">%CRMNotes%</LABEL><LABEL X="130" Y="%LineY1%">GST %TotalGST%</LABEL><LABEL X="130" Y="%LineY5%">Total %TotalAmount%</LABEL></BODY>', 20, 0, 0, GETDATE())
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'RemittanceDetails', 'Remittance', '<BODY><LINE X1="10" Y1="%LineY11%" X2="200" Y2="%LineY11%"/><LABEL X="10" Y="%LineY13%">Remittance %AccountNo% %InvoiceNo%</LABEL><LABEL X="130" Y="%LineY13%">Due %TotalDue%</LABEL></BODY>', 20, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditDocumentHeader', 'Credit note header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Credit Note</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%InvoiceDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditNoteHeader', 'Credit note consignment', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL><LABEL X="45" Y="%LineY2%">%ConDate%</LABEL><LABEL X="80" Y="%LineY2%">%ConCreditHeaderNote%</LABEL></BODY>', 8, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditLineDetail', 'Credit note line', '<BODY><LABEL X="45" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditNoteFooter', 'Credit note consignment total', '<BODY><LABEL X="130" Y="%LineY3%">Total</LABEL><LABEL X="170" Y="%LineY3%">%TotalAmount%</LABEL></BODY>', 8, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditSummaryDetails', 'Credit note summary', '<BODY><LABEL X="130" Y="%LineY1%">GST %TotalGST%</LABEL><LABEL X="130" Y="%LineY5%">Total %TotalAmount%</LABEL></BODY>', 20, 0, 0, GETDATE())
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 15, 0, 0, GETDATE())
 GO

@@ -288,7 +288,7 @@ Public Class OrderFinancePrintTests
     End Sub
 
     ''' <summary>A customer order bulk slip with one order CO1; returns the slip's ID.</summary>
-    Private Shared Function AddBulkSlipWithAnOrder(typConnection As clsConnectionVars) As Long
+    Friend Shared Function AddBulkSlipWithAnOrder(typConnection As clsConnectionVars) As Long
         TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
         Dim lEnteredID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}

@@ -98,4 +98,75 @@ Public Class PrintLayoutsOrdersFinanceTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    ''' <summary>A freight credit note (its line of kind 2) prints from the credit sections of the shipped invoice layout.</summary>
+    <Fact>
+    Public Sub AFreightCreditNotePrintsFromItsCreditSections()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
+        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
+        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
+        Dim typCredit As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/11/2026#, .InvoiceDistributions = {},
+                                                         .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = -100, .LineID = 1, .Notes = "Damaged", .TextField8 = "CN000001", .NumField1 = typConsignment.ID, .NumField7 = 2}}}
+        Assert.True(clsInvoice.SaveInvoice(typCredit, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceSublines] ([InvoiceLineID], [LineID], [TextField5], [NumField1]) SELECT [ID], 1, 'Freight', -100 FROM [FMS_InvoiceLines]"))
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintLayoutsOrdersFinanceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+
+        Assert.True(clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoiceToPDF(typCredit.ID, sFolder, "CR.pdf", typConnection))
+
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.True(PrintedPage.HasInk(Assert.Single(PrintedPage.PdfPages(sFolder & "CR.pdf")), 150, 10, 50, 7))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ABulkPickSlipIsPreviewedWithItsNumber()
+        Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
+        Dim lSlipID As Long = OrderFinancePrintTests.AddBulkSlipWithAnOrder(typConnection)
+        Dim iPreviews As Integer
+
+        Dim lstMarkup As List(Of String) = ServicesPrintTests.PreviewMarkups(Sub() clsCustOrderBulkPickSlip.PrintBulkPickSlip(typConnection, lSlipID), iPreviews)
+
+        Assert.Equal(1, iPreviews)
+        Assert.Contains(">CB0001<", Assert.Single(lstMarkup))
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>An order not yet receipted gets its lines' labels from prod_receiptlabels: a label a storage unit received.</summary>
+    <Fact>
+    Public Sub ReceiptLabelsOfAnOrderNotYetReceiptedArePreviewedALabelAUnit()
+        Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
+        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_STATUS", "ENTERED", 0)
+        Dim dtsLabels As DataSet
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('NUT', 'Hex nut')"))
+            Dim colIDs As New Hashtable From {{"@ProductID", .Identity()}, {"@StatusID", lEnteredID}}
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [Description], [ConversionQty]) VALUES (@ProductID, @UOMID, 'Carton', 12)", New Hashtable From {{"@ProductID", colIDs("@ProductID")}, {"@UOMID", TestDatabase.AddParam(typConnection, "UOM", "CTN", 0)}}))
+            colIDs.Add("@UOMID", .Identity())
+            Assert.True(.ExecSQL("INSERT INTO [PurchaseOrder] ([OrderNo], [BackOrderNo], [SupplierName], [StatusID], [ReceiptDate]) VALUES ('PO0001', '00', 'Bolt Supplies', @StatusID, '2026-03-04')", colIDs))
+            colIDs.Add("@OrderID", .Identity())
+            Assert.True(.ExecSQL("INSERT INTO [PurchaseOrderLine] ([LineNumber], [PurchaseOrderID], [ProductID], [ProductUOMID], [QtyOrdered], [SOHQtyOrdered], [ProductDesc]) VALUES ('1', @OrderID, @ProductID, @UOMID, 2, 24, 'Hex nut')", colIDs))
+            colIDs.Add("@LineID", .Identity())
+            Assert.True(.ExecSQL("INSERT INTO [PurchaseOrderBatchDetail] ([PurchaseOrderID], [PurchaseOrderLineID], [SerialBatch], [QtyReceived], [SOHQtyReceived]) VALUES (@OrderID, @LineID, 'L9', 24, 24)", colIDs))
+            dtsLabels = clsPOReceiptLabels.GetReceiptLabelCountData(CLng(colIDs("@OrderID")), 0, TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_STATUS", "RECEIPTED", 2), 1, 0, typConnection)
+        End With
+        Dim iPreviews As Integer
+
+        Dim lstMarkup As List(Of String) = ServicesPrintTests.PreviewMarkups(Sub() Assert.True(clsPOReceiptLabels.Print(dtsLabels, 2, #3/4/2026#, "", typConnection)), iPreviews)
+
+        Dim sLabels() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sLabels.Length)
+        Assert.All(sLabels, Sub(sLabel)
+                                Assert.Contains(">NUT<", sLabel)
+                                Assert.Contains(">PO0001-00 Bolt Supplies<", sLabel)
+                                Assert.Contains(">Batch L9<", sLabel)
+                            End Sub)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
