@@ -14876,6 +14876,15 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], 
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_ORDER_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalOrder%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
 GO
+-- The lab test purchase order (clsPrintPurchaseOrder, an order of the type whose NumField1 is 3): as the purchase order, with a row a test under its line.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCH_ORD_LAB_TEST_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Lab Test Order</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%OrderNo%</LABEL><LABEL X="10" Y="22">%CustDetails%</LABEL><LABEL X="150" Y="22">%OrderDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCH_ORD_LAB_TEST_PRINT_FORMAT', 'LINE_DETAILS', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode%</LABEL><LABEL X="45" Y="%LineY1%">%ProductDescription%</LABEL><LABEL X="130" Y="%LineY1%">%Quantity%</LABEL><LABEL X="170" Y="%LineY1%">%LineExtCost%</LABEL></BODY>', 6, 0, 80, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCH_ORD_LAB_TEST_PRINT_FORMAT', 'LAB_TEST_LINE_DETAILS', 'Lab test line', '<BODY><LABEL X="45" Y="%LineY1%">%TestCode% %TestDesc%</LABEL><LABEL X="130" Y="%LineY1%">%Quantity%</LABEL><LABEL X="170" Y="%LineY1%">%LineExtCost%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCH_ORD_LAB_TEST_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalOrder%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
 -- The sales invoice (clsSalesOrderPrint): its title and number, customer and date, a row a line, the invoice total (a page that goes on says so).
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">%DocumentTitle%</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%PrintDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
 GO

@@ -1286,7 +1286,7 @@ Public Class clsPrintPurchaseOrder
 
                         'Calculate the tax and cost
                         lTaxID = .Item("TaxID")
-                        decTaxNumber = CDec(clsParamVar.GetValue(typConnection, "TAX", ReturnTypes.ID, lTaxID, ReturnTypes.NumField1, False, False) / 100)
+                        decTaxNumber = CDec(Val(clsParamVar.GetValue(typConnection, "TAX", ReturnTypes.ID, lTaxID, ReturnTypes.NumField1, False, False).ToString) / 100)
                         decUnitCost = CDec(.Item("UnitCost"))
                         decTax = decUnitCost * decTaxNumber
                         decCostIncTax = decUnitCost + decTax

@@ -98,6 +98,44 @@ Public Class PrintLayoutsOrdersFinanceTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    ''' <summary>
+    ''' An order of the lab test type (its PURCHASE_ORDER_TYPE's NumField1 3) prints on the shipped lab test layout: the order
+    ''' number at the top right and, under its line, a row for each test ordered on it (one of no tax code here).
+    ''' </summary>
+    <Fact>
+    Public Sub ALabTestPurchaseOrderPrintsItsTestsUnderTheirLine()
+        Dim typConnection As clsConnectionVars = SignIn(ServicesTests.ConnectWithoutGeocoding())
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        TestDatabase.AddAutoNumber(typConnection, "PURCHASE_ORDER", "PurchaseOrder", "OrderNo", "PO")
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('SAMPLE', 'Grain sample')"))
+        Dim lProductID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('MOIST', 'Moisture test')"))
+        Dim lTestID As Long = dbc.Identity
+        Dim lUOMID As Long = TestDatabase.AddParam(typConnection, "UOM", "EA", 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 1)", New Hashtable From {{"@ProductID", lProductID}, {"@UOMID", lUOMID}}))
+        Dim typOrder As New cls_PurchaseOrder With {.SupplierID = 7, .SupplierName = "Grain Lab", .WarehouseID = 1, .OrderDate = #2026-04-01#, .Reference = "Harvest",
+                                                    .OrderTypeID = TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_TYPE", "LAB", 3), .EnteredByID = 1,
+                                                    .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
+        typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 1, .UnitCost = 40, .LineExtendedCost = 40, .LocalExtendedCost = 40}}
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseOrderLabTest] ([PurchaseOrderLineID], [TestID], [QtyOrdered], [UnitCost], [ExtCost], [LineTotal]) SELECT [ID], @TestID, 2, 15, 30, 30 FROM [PurchaseOrderLine]", New Hashtable From {{"@TestID", lTestID}}))
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintLayoutsOrdersFinanceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+
+        Dim bPrinted As Boolean
+        Using objPrint As New clsPrintPurchaseOrder(clsPurchaseOrder.GetPurchaseOrder(typOrder.ID, typConnection, False), typConnection)
+            bPrinted = objPrint.PrintPurchaseOrderToPDF(typOrder.ID, sFolder, "PO.pdf", typConnection)
+        End Using
+
+        Assert.True(bPrinted)
+        Dim bmpPage As Bitmap = Assert.Single(PrintedPage.PdfPages(sFolder & "PO.pdf"))
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 50, 7))
+        ' The line's row at 50 mm, its test's row under it.
+        Assert.True(PrintedPage.HasInk(bmpPage, 10, 50, 30, 5))
+        Assert.True(PrintedPage.HasInk(bmpPage, 45, 56, 60, 5))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
     ''' <summary>A freight credit note (its line of kind 2) prints from the credit sections of the shipped invoice layout.</summary>
     <Fact>
     Public Sub AFreightCreditNotePrintsFromItsCreditSections()
