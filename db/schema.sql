@@ -14894,6 +14894,24 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], 
 GO
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRINT_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalAmount%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
 GO
+-- The sales credit note on its own layout (clsSalesOrderPrint, when the SALES_ORDER default USE_ALT_CREDIT_NOTE_FORMAT is Yes): as the sales invoice, titled a credit note.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_CREDIT_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Credit Note</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%PrintDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_CREDIT_PRINT_FORMAT', 'LineDetail', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%Product%</LABEL><LABEL X="45" Y="%LineY1%">%Description%</LABEL><LABEL X="130" Y="%LineY1%">%QtySupplied%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_CREDIT_PRINT_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="130" Y="272">%Continued%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_CREDIT_PRINT_FORMAT', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total</LABEL><LABEL X="170" Y="272">%TotalAmount%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+-- The debtor statement of invoices only (clsDebtorAccountPrint, when the DEBTOR default STATEMENT_INVOICEONLY is Yes): the debtor and period, a row an invoice with what is still owing, the total due.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('DEBTOR_ACCOUNT_PRINTINGFORMAT_INVOICEONLY', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Statement</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%DebtorNo%</LABEL><LABEL X="10" Y="22">%DebtorName%</LABEL><LABEL X="150" Y="22">%StatementPeriod%</LABEL></HEADER>', 50, 297, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('DEBTOR_ACCOUNT_PRINTINGFORMAT_INVOICEONLY', 'LineDetail', 'Line', '<BODY><LABEL X="10" Y="%LineY1%">%RecDate%</LABEL><LABEL X="45" Y="%LineY1%">%TransType% %Reference%</LABEL><LABEL X="130" Y="%LineY1%">%TxnAmount%</LABEL><LABEL X="170" Y="%LineY1%">%OS_BALANCE%</LABEL></BODY>', 6, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('DEBTOR_ACCOUNT_PRINTINGFORMAT_INVOICEONLY', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="130" Y="272">Continued</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('DEBTOR_ACCOUNT_PRINTINGFORMAT_INVOICEONLY', 'DocumentFooter', 'Document footer', '<FOOTER><LABEL X="130" Y="272">Total due</LABEL><LABEL X="170" Y="272">%TOTALDUE%</LABEL><LABEL X="10" Y="285">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 25, 0, 0, GETDATE())
+GO
 -- The pro forma invoice of a sales order or quote (clsSalesOrderProFormaInvoice): its number (the order number until one is reserved), customer and date, a row a line, the total.
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('SALES_ORD_PRO_FORMA_PRINT_FORMAT', 'DocumentHeader', 'Document header', '<REPORT WIDTH="210" HEIGHT="297"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">%DocumentTitle%</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%InvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%OrderDate%</LABEL></HEADER>', 50, 297, 0, GETDATE())
 GO

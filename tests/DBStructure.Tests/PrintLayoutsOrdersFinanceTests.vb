@@ -207,4 +207,60 @@ Public Class PrintLayoutsOrdersFinanceTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>With the SALES_ORDER default USE_ALT_CREDIT_NOTE_FORMAT Yes, a credit note's invoice is laid out on the shipped SALES_CREDIT_PRINT_FORMAT.</summary>
+    <Fact>
+    Public Sub ASalesCreditNoteIsPreviewedOnTheCreditNoteLayoutWhenTheDefaultAsks()
+        Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
+        Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [SalesOrder] SET [IsCreditNote] = 1"))
+        ProductTests.AddPreference(typConnection, "SALES_ORDER", "USE_ALT_CREDIT_NOTE_FORMAT", clsYesNoVar.Yes(typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [NumField1], [DateField1]) VALUES ('CR0042', 12, @OrderID, @Date)", New Hashtable From {{"@OrderID", typOrder.ID}, {"@Date", Today}}))
+        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
+        Dim iPreviews As Integer
+
+        Dim lstMarkup As List(Of String)
+        Try
+            lstMarkup = ServicesPrintTests.PreviewMarkups(Sub() clsDebtorInvoicePrinting.SalesOrderInvoice.PrintInvoice(lInvoiceID, typConnection), iPreviews)
+        Finally
+            clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
+        End Try
+
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">Credit Note<", sPage)
+        Assert.Contains(">CR0042<", sPage)
+        Assert.Null(Print_Preview.PrintPreview.ErrorException)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>With the DEBTOR default STATEMENT_INVOICEONLY Yes, a statement prints on the shipped invoices-only layout.</summary>
+    <Fact>
+    Public Sub AnInvoicesOnlyStatementPrintsToPdfWhenTheDefaultAsks()
+        Dim typConnection As clsConnectionVars = SignIn(ServicesTests.ConnectWithoutGeocoding())
+        Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D007', 'Acme Stores', 60)"))
+        Dim lDebtorID As Long = typConnection.dbcConnector.Identity
+        ProductTests.AddPreference(typConnection, "DEBTOR", "STATEMENT_INVOICEONLY", clsYesNoVar.Yes(typConnection))
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintLayoutsOrdersFinanceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(sFolder)
+
+        Dim bPrinted As Boolean
+        ' The statement keeps the layout it read for the process, whichever kind: it reads this kind's from this database
+        ' here, and later statements read theirs again.
+        ForgetLayouts(GetType(clsDebtorAccountPrint), "_hstFormats")
+        Try
+            bPrinted = clsDebtorAccountPrint.PrintDebtorAccountToPDF(lDebtorID, lPeriodID, sFolder, "D007.pdf", typConnection)
+        Finally
+            clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
+            ForgetLayouts(GetType(clsDebtorAccountPrint), "_hstFormats")
+        End Try
+
+        Assert.True(bPrinted)
+        ' The invoices-only layout puts the debtor's number alone at the top right, where the statement's puts its period.
+        Assert.True(PrintedPage.HasInk(Assert.Single(PrintedPage.PdfPages(sFolder & "D007.pdf")), 150, 10, 20, 7))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
