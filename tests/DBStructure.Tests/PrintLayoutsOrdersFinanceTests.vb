@@ -60,7 +60,8 @@ Public Class PrintLayoutsOrdersFinanceTests
 
     ''' <summary>
     ''' Drops the layouts that a print class keeps for the process in its Shared field, so that its next print reads them from
-    ''' its own database again: a test that changes a shipped layout calls it afterwards.
+    ''' its database again: a test that prints on a layout other than the shipped one calls it before and after (every test
+    ''' database is a copy of one, so its shipped rows never look newer than the ones kept).
     ''' </summary>
     Friend Shared Sub ForgetLayouts(typPrint As Type, sField As String)
         typPrint.GetField(sField, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
