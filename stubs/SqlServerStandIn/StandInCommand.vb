@@ -272,6 +272,7 @@ Public Class StandInCommand
     ''' <summary>Runs the statements; True when a RETURN ended them, with its value in oReturn.</summary>
     Private Function RunStatements(lstStatements As List(Of TSqlStatement), ds As DataSet, dicVariables As Dictionary(Of String, Object), ByRef iAffected As Integer, ByRef oReturn As Object) As Boolean
         For Each st In lstStatements
+            TSqlGetDate.StatementTime = DateTime.Now
             Select Case st.Kind
                 Case StatementKind.DeclareVariables, StatementKind.SetVariable
                     For Each kv In st.VariableTypes

@@ -39,11 +39,13 @@ Friend Module TSqlDates
     End Function
 End Module
 
+''' <summary>GETDATE(): as in SQL Server, one time for all its calls in a statement, the time the statement started.</summary>
 <SqliteFunction(Name:="GETDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
 Public Class TSqlGetDate
     Inherits SqliteFunction
+    <ThreadStatic> Friend Shared StatementTime As DateTime
     Public Overrides Function Invoke(args() As Object) As Object
-        Return DateTime.Now.ToString(DateFormat, CultureInfo.InvariantCulture)
+        Return If(StatementTime = Nothing, DateTime.Now, StatementTime).ToString(DateFormat, CultureInfo.InvariantCulture)
     End Function
 End Class
 
