@@ -484,7 +484,8 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUE
 GO
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'ADDRESS', 'Address')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'DO_NOT_AUTOMATICALLY_GEOCODE', 'Do not geocode addresses when they are saved')
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [LastUpdated])
+    SELECT 'CLIENT_PREFERENCES_FIELDS', 'DO_NOT_AUTOMATICALLY_GEOCODE', 'Do not geocode addresses when they are saved', [ID], 'YESNO', GETDATE() FROM [Param] WHERE [Param] = 'CLIENT_PREFERENCES_GROUPNAME' AND [Code] = 'ADDRESS'
 GO
 -- Number and date formats by name ([FormatType]), with each language's format string ([Format]).
 CREATE TABLE [FormatType] (
@@ -9275,7 +9276,8 @@ GO
 -- without a header; the columns starting with _ only check the mapping and are dropped before writing.
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'SALES_JOURNAL_EXPORT', 'Sales journal export')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'EXTERNAL_SYSTEM_TYPE', 'Outside ledger the journals are exported to')
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [LastUpdated])
+    SELECT 'CLIENT_PREFERENCES_FIELDS', 'EXTERNAL_SYSTEM_TYPE', 'Outside ledger the journals are exported to', [ID], 'GL_MAPPING_TYPE', GETDATE() FROM [Param] WHERE [Param] = 'CLIENT_PREFERENCES_GROUPNAME' AND [Code] = 'SALES_JOURNAL_EXPORT'
 GO
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title], [Notes]) VALUES ('GreenTree_Export_DebtorInvoice', 'SELECT ISNULL([Map].[Extrend_GL_Loc], '''') + ISNULL([Map].[Extrend_GL_Acct], '''') AS [Account], [JH].[JournalNo] AS [Reference], [JD].[Description], [JD].[Amount], [Map].[Extrend_GL_Acct] AS [_MappedAcct], 0 AS [_IgnoreAccountMappingCheck], [Loc].[Code] AS [_GLLocation], [Acct].[GL_AccountNo] AS [_GLAccount] FROM [FMS_JournalDetail] AS [JD] INNER JOIN [FMS_JournalHeader] AS [JH] ON [JH].[ID] = [JD].[JournalHeaderID] LEFT JOIN [FMS_GL_Location] AS [Loc] ON [Loc].[ID] = [JD].[GL_LocationID] LEFT JOIN [FMS_GL_Account] AS [Acct] ON [Acct].[ID] = [JD].[GL_AccountID] LEFT JOIN (SELECT [L].[GL_LocationID], [L].[GL_AccountID], [L].[Extrend_GL_Loc], [L].[Extrend_GL_Acct] FROM [FMS_GL_MappingLines] AS [L] INNER JOIN [FMS_GL_MappingHeader] AS [H] ON [H].[ID] = [L].[GL_MappingHeaderID] INNER JOIN [Param] AS [T] ON [T].[ID] = [H].[GLMappingTypeID] AND [T].[Param] = ''GL_MAPPING_TYPE'' AND [T].[NumField1] = 1) AS [Map] ON [Map].[GL_LocationID] = [JD].[GL_LocationID] AND [Map].[GL_AccountID] = [JD].[GL_AccountID] WHERE [JD].[JournalHeaderID] = %JournalID% ORDER BY [JD].[JournalLineNo]', '', 'Journal export for the outside ledger', 'One row per journal line, in its mapped outside account.')
 GO
@@ -10837,7 +10839,16 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('MFG_C
 GO
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'MFG_COST_UPDATE', 'Manufacturing cost update')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'DEFAULT_METHOD', 'The costs a cost update takes by default')
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [LastUpdated])
+    SELECT 'CLIENT_PREFERENCES_FIELDS', 'DEFAULT_METHOD', 'The costs a cost update takes by default', [ID], 'MFG_COST_UPDATE_GROUPS', GETDATE() FROM [Param] WHERE [Param] = 'CLIENT_PREFERENCES_GROUPNAME' AND [Code] = 'MFG_COST_UPDATE'
+GO
+-- ---- (slips-a) the grid of products a cost update offers (frmCostUpdatePromptProd, grdCostUpdateProducts): a
+-- tick per product (Selected, 1 or 0), then the product and its customer ----
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth]) VALUES
+    ('grdCostUpdateProducts', 'Selected', 'Update', 0, 50), ('grdCostUpdateProducts', 'ProductCode', 'Product', 1, 100),
+    ('grdCostUpdateProducts', 'ProductDesc', 'Description', 2, 220), ('grdCostUpdateProducts', 'CustomerCode', 'Customer', 3, 90),
+    ('grdCostUpdateProducts', 'CustomerDesc', 'Customer name', 4, 180), ('grdCostUpdateProducts', 'ProductID', 'ProductID', 5, 0),
+    ('grdCostUpdateProducts', 'CustomerID', 'CustomerID', 6, 0), ('grdCostUpdateProducts', 'RawMaterial', 'RawMaterial', 7, 0)
 GO
 -- MFG pick job statuses (clsPickJobStatusVar, MFG_PICK_JOB_STATUS): NumField1 and Value hold eBatchPickJobStatus.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('MFG_PICK_JOB_STATUS', 'PICKGEN', 'Pick generated', 1, '1'),
@@ -14590,6 +14601,14 @@ INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWid
     ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
     ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
 GO
+-- ---- (slips-a) the listings as list boxes: frmClientPreferencesListing in select mode (frmClientPreferencesListbox)
+-- and frmClientPrefValuesListing in list box mode (frmClientPrefValuesListbox) list the same rows as their listings ----
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title])
+    SELECT REPLACE([Name], 'Listing', 'Listbox'), [SQL_Statement], [Order_By], [Title] FROM [SQL_Statements] WHERE [Name] IN ('frmClientPreferencesListing', 'frmClientPrefValuesListing')
+GO
+INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault])
+    SELECT REPLACE([Name], 'Listing', 'Listbox'), [DBFieldName], [HeaderText], [Position], [ColWidth], [Search_IsDefault] FROM [GridInfo] WHERE [Name] IN ('frmClientPreferencesListing', 'frmClientPrefValuesListing')
+GO
 -- Package labels printed on a production line and imported against their batch card (clsPackageDetailImport:
 -- DocumentType 1 a batch card, ImportStatus 1 imported and waiting, 0 undone).
 CREATE TABLE [WMS_PackageDetailImport] (
@@ -14613,7 +14632,8 @@ GO
 -- centre whose batch cards take their labels from the import (AUTO_IMPORT_WORKCENTRE, its DefaultID the work centre).
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'BATCH_CARD', 'Batch cards')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'AUTO_IMPORT_WORKCENTRE', 'The work centre whose package labels are imported')
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [LastUpdated])
+    SELECT 'CLIENT_PREFERENCES_FIELDS', 'AUTO_IMPORT_WORKCENTRE', 'The work centre whose package labels are imported', [ID], GETDATE() FROM [Param] WHERE [Param] = 'CLIENT_PREFERENCES_GROUPNAME' AND [Code] = 'BATCH_CARD'
 GO
 CREATE TABLE [SenderReceiverDefault] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

@@ -69,7 +69,7 @@ Public Class DateTimeTextBox
     End Sub
 
     Private Function TimeEntryContainsAMPM(ByVal sText As String) As Boolean
-        Return False
+        Return sText.ToUpper.Contains("AM") OrElse sText.ToUpper.Contains("PM")
     End Function
 
     Private Function GetDateFromString(ByVal sText As String) As String

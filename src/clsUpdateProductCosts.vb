@@ -108,8 +108,8 @@ Public Class clsUpdateProductCosts
 
 			' Clone copies the schema but no rows, so this scratch view starts empty. It takes
 			' Tables(0), which matches dtvStdProducts only while that table is the first in
-			' its DataSet. The view is not cleared between records, so rows found for earlier
-			' records are visited again for later ones.
+			' its DataSet. It is cleared for each record, so only that record's dependents
+			' are paired with it.
 			dtvMFProducts = New DataView(dtvStdProducts.Table.DataSet.Clone().Tables(0))
 
 			dtsResults = New DataSet
@@ -143,6 +143,7 @@ Public Class clsUpdateProductCosts
 
 				End If
 
+				dtvMFProducts.Table.Clear()
 				Call GetRelatedProducts(lstProducts(iLoop), dtvMFProducts, typConnection)
 
 				For iSubLoop As Integer = 0 To dtvMFProducts.Count - 1
@@ -244,8 +245,8 @@ Public Class clsUpdateProductCosts
 								   ByVal typConnection As clsConnectionVars)
 
 		' Each entry is used as a product ID, since GetProductDetails and GetRelatedProducts
-		' both match it against products. The scratch view keeps rows across entries, as in
-		' GetProductCostProducts.
+		' both match it against products. The scratch view keeps rows across entries; those
+		' rows are offered again, and PopulateRow drops them as duplicates.
 		Dim dtvMFProducts As DataView
 		Dim dtsItemDeails As DataSet
 

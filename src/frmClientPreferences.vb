@@ -237,6 +237,7 @@ Public Class frmClientPreferences
                         ' The reference table ID is stored in the search condition so
                         ' LoadDataToForm can read it back when resolving the saved default.
                         _txtTextBox.SearchCondition("%REFERENCE_TABLE_ID%") = typParam.ID
+                        _txtTextBox.DetailsObject = New clsReferenceTable(typParam.ID, _typConnection)
                     Else
                         sReferenceTableCode = ""
                     End If

@@ -2,7 +2,7 @@
 ''' Lookup box: the user types a code (or description) and, on leaving the box, the record's
 ''' iGetDetails object (DetailsObject) finds it and fills ID, Code and Description. PopulateDetails
 ''' shows the record whose ID is set; LookupCode finds what was typed, or lets the user pick it from
-''' the browse list (the listing form of MenuName). What the box shows follows Mode.
+''' the browse list (the listing form of MenuName, or ParamName's rows). What the box shows follows Mode.
 ''' </summary>
 Public Class AdvancedTextBox
     Inherits BaseTextBox
@@ -91,7 +91,8 @@ Public Class AdvancedTextBox
 
     ''' <summary>
     ''' Finds the record through DetailsObject by ID, code or description. On exactly one match the
-    ''' box takes its ID, code and description; otherwise ID becomes 0 and the typed text stays.
+    ''' box takes its ID, code and description; otherwise the typed text stays and ID becomes 0 (a
+    ''' search by ID keeps it).
     ''' </summary>
     Public Function Lookup(eSearch As eSearchField) As Boolean
         If SuppressLookup Then Return False
@@ -106,7 +107,7 @@ Public Class AdvancedTextBox
             ShowRecord()
             Return True
         End If
-        SetID(0)
+        If eSearch <> eSearchField.ID Then SetID(0)
         Return False
     End Function
 
@@ -141,12 +142,11 @@ Public Class AdvancedTextBox
 
     ''' <summary>
     ''' Shows the record whose ID is lID (when given) or the box's ID. When nothing has that ID the
-    ''' box is cleared and ID becomes 0.
+    ''' box is cleared and keeps the ID, so the caller can tell a saved record that has gone.
     ''' </summary>
     Public Sub PopulateDetails(Optional lID As Long = 0)
         If lID > 0 Then SetID(lID)
         If _lID > 0 AndAlso Lookup(eSearchField.ID) Then Return
-        SetID(0)
         _sCode = ""
         _sDescription = ""
         ShowRecord()
@@ -180,8 +180,10 @@ Public Class AdvancedTextBox
     ''' <summary>
     ''' Opens the listing form of MenuName (through the application object) on sText, with the
     ''' search conditions set, and returns the ID picked there (0 when none or no list is at hand).
+    ''' A box with ParamName and no MenuName browses that list's rows instead (BrowseParam).
     ''' </summary>
     Private Function Browse(sText As String, bAlwaysBrowse As Boolean) As Long
+        If MenuName = "" AndAlso ParamName <> "" AndAlso CentralHandler IsNot Nothing Then Return BrowseParam(sText, bAlwaysBrowse)
         If MenuName = "" OrElse CentralHandler Is Nothing OrElse CentralHandler.ApplicationObject Is Nothing Then Return 0
         Dim frmListing As Object = CentralHandler.ApplicationObject.GetMenuForm(MenuName, False)
         If frmListing Is Nothing Then Return 0
@@ -194,6 +196,36 @@ Public Class AdvancedTextBox
         frmListing.ListData()
         If frmListing.ID < 1 Then frmListing.ShowDialog(FindForm())
         Return CLng(frmListing.ID)
+    End Function
+
+    ''' <summary>
+    ''' Lists the [Param] rows of ParamName whose code or description starts with sText (all of them
+    ''' when bAlwaysBrowse) in a list box of their own, and returns the ID of the row the user
+    ''' selects (0 when none or cancelled).
+    ''' </summary>
+    Private Function BrowseParam(sText As String, bAlwaysBrowse As Boolean) As Long
+        Try
+            Dim dbc = CentralHandler.DatabaseObject
+            Dim sSQL As String = "SELECT [ID], [Code], [Description] FROM [Param] WHERE [Param] = @ParamName"
+            If Not bAlwaysBrowse AndAlso sText <> "" Then sSQL &= " AND ([Code] LIKE @Text OR [Description] LIKE @Text)"
+            Dim dtsParam As DataSet = dbc.GetDataSet(sSQL & " ORDER BY [Code]", New Hashtable From {{"@ParamName", ParamName}, {"@Text", sText & "%"}})
+            If dtsParam Is Nothing OrElse dtsParam.Tables.Count = 0 Then Throw dbc.GetErrorException
+            Using frmList As New Form With {.Name = "frmParamListbox", .Text = ParamName, .Size = New Size(420, 360), .StartPosition = FormStartPosition.CenterParent}
+                Dim dgvRows As New DataGridView With {.Dock = DockStyle.Fill, .AutoGenerateColumns = False, .ReadOnly = True, .AllowUserToAddRows = False, .MultiSelect = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect}
+                dgvRows.Columns.Add(New DataGridViewTextBoxColumn With {.DataPropertyName = "Code", .HeaderText = "Code"})
+                dgvRows.Columns.Add(New DataGridViewTextBoxColumn With {.DataPropertyName = "Description", .HeaderText = "Description", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill})
+                dgvRows.DataSource = dtsParam.Tables(0)
+                Dim btnSelect As New Button With {.Name = "btnSelect", .Text = "Select", .Dock = DockStyle.Bottom, .DialogResult = DialogResult.OK}
+                AddHandler dgvRows.CellDoubleClick, Sub() btnSelect.PerformClick()
+                frmList.Controls.AddRange({dgvRows, btnSelect})
+                frmList.AcceptButton = btnSelect
+                If frmList.ShowDialog(FindForm()) <> DialogResult.OK OrElse dgvRows.CurrentRow Is Nothing Then Return 0
+                Return CLng(CType(dgvRows.CurrentRow.DataBoundItem, DataRowView)("ID"))
+            End Using
+        Catch ex As Exception
+            CentralHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            Return 0
+        End Try
     End Function
 
     ''' <summary>True when the box is empty with no record, or shows exactly the record it holds.</summary>

@@ -118,11 +118,14 @@ Public NotInheritable Class clsGridInitialisation
 End Class
 
 ''' <summary>
-''' A tick box in the header of a view's Boolean column, for ticking or clearing the column in every
-''' row. The stand-in grid paints no headers, so here it keeps nothing.
+''' A tick box in the header of a view's column of ticks, for ticking or clearing the column in every
+''' row. The column sFieldName (when the view has it) takes a check editor, so its cells show tick
+''' boxes; the header box itself is not drawn.
 ''' </summary>
 Public Class clsCheckBoxInHeader
 
     Public Sub New(view As Views.Grid.GridView, sFieldName As String, oCheckedValue As Object)
+        Dim gclColumn As Columns.GridColumn = view.Columns(sFieldName)
+        If gclColumn IsNot Nothing AndAlso gclColumn.ColumnEdit Is Nothing Then gclColumn.ColumnEdit = New DevExpress.XtraEditors.Repository.RepositoryItemCheckEdit
     End Sub
 End Class

@@ -197,7 +197,7 @@ Public Class clsManageParameters
 
     ''' <summary>
     ''' Shows in ctlText the row ctlText.ID of a table that is not a parameter list. The PARAM row
-    ''' lReferenceTableID names it: Description is the table and TextField2 the column shown.
+    ''' lReferenceTableID names it: Description is the table and TextField3 the (code) column shown.
     ''' An ID with no row there leaves ctlText empty.
     ''' </summary>
     Public Sub GetNonParamDetails(ByVal lReferenceTableID As Long, ByVal ctlText As Object)
@@ -209,7 +209,7 @@ Public Class clsManageParameters
                 Report("GetNonParamDetails", "No PARAM row " & lReferenceTableID & " names a reference table")
                 Exit Sub
             End If
-            Dim sTable As String = rows(0)("Description").ToString(), sColumn As String = rows(0)("TextField2").ToString()
+            Dim sTable As String = rows(0)("Description").ToString(), sColumn As String = rows(0)("TextField3").ToString()
             Dim db = CentralHandler.DatabaseObject
             Dim tblRef As DataTable = db.GetDataTable("SELECT [ID], [" & sColumn.Replace("]", "]]") & "] FROM [" & sTable.Replace("]", "]]") & "]")
             If tblRef Is Nothing Then

@@ -2,13 +2,57 @@
 Imports System.ComponentModel
 
 Namespace XtraGrid
-    ''' <summary>A grid control showing its DataSource through its MainView.</summary>
+    ''' <summary>A grid control showing its DataSource through its MainView (painted by a DataGridView it holds).</summary>
     Partial Public Class GridControl
         Inherits UserControl
         Implements ISupportInitialize
         Private _dataSource As Object
         Private _mainView As Views.Base.BaseView
+        Private ReadOnly _dgvRows As New DataGridView With {.Dock = DockStyle.Fill, .AutoGenerateColumns = False, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .VirtualMode = True}
         Public ReadOnly Property RepositoryItems As New XtraEditors.Repository.RepositoryItemCollection
+
+        Public Sub New()
+            Controls.Add(_dgvRows)
+            AddHandler _dgvRows.CellValueNeeded, Sub(sender, e) e.Value = Convert.ToBoolean(If(TickedValue(e.RowIndex, e.ColumnIndex), False))
+            AddHandler _dgvRows.CellValuePushed, Sub(sender, e) TickedValue(e.RowIndex, e.ColumnIndex, CBool(e.Value))
+        End Sub
+
+        ''' <summary>
+        ''' Shows the view's visible columns, in their order, over the rows of tbl (through the
+        ''' DataView the grid was given, if any). A column with a check editor, or of Boolean data,
+        ''' shows tick boxes.
+        ''' </summary>
+        Friend Sub ShowRows(view As Views.Base.ColumnView, tbl As DataTable)
+            _dgvRows.DataSource = Nothing
+            _dgvRows.Columns.Clear()
+            If tbl Is Nothing Then Return
+            For Each gcl In view.Columns.Where(Function(c) c.Visible AndAlso tbl.Columns.Contains(c.FieldName)).OrderBy(Function(c) c.VisibleIndex)
+                Dim dgcColumn As DataGridViewColumn
+                If TypeOf gcl.ColumnEdit Is XtraEditors.Repository.RepositoryItemCheckEdit OrElse tbl.Columns(gcl.FieldName).DataType Is GetType(Boolean) Then
+                    dgcColumn = New DataGridViewCheckBoxColumn With {.Tag = gcl.FieldName}
+                Else
+                    dgcColumn = New DataGridViewTextBoxColumn With {.DataPropertyName = gcl.FieldName}
+                End If
+                dgcColumn.Name = gcl.FieldName
+                dgcColumn.HeaderText = gcl.Caption
+                If gcl.Width > 0 Then dgcColumn.Width = gcl.Width
+                _dgvRows.Columns.Add(dgcColumn)
+            Next
+            _dgvRows.DataSource = If(TypeOf _dataSource Is DataView, _dataSource, tbl.DefaultView)
+        End Sub
+
+        ''' <summary>
+        ''' The value behind a tick box (a column of ticks is unbound): the row's value of the
+        ''' column's field, after writing bTicked into it as True or False in the field's type (1 or 0
+        ''' in a number) when given.
+        ''' </summary>
+        Private Function TickedValue(iRow As Integer, iColumn As Integer, Optional bTicked As Boolean? = Nothing) As Object
+            Dim drvRow = TryCast(_dgvRows.Rows(iRow).DataBoundItem, DataRowView)
+            Dim sField = TryCast(_dgvRows.Columns(iColumn).Tag, String)
+            If drvRow Is Nothing OrElse sField Is Nothing Then Return Nothing
+            If bTicked.HasValue Then drvRow(sField) = Convert.ChangeType(bTicked.Value, drvRow.Row.Table.Columns(sField).DataType)
+            Return If(IsDBNull(drvRow(sField)), Nothing, drvRow(sField))
+        End Function
 
         ''' <summary>The designer's initialisation brackets; nothing is deferred.</summary>
         Public Sub BeginInit() Implements ISupportInitialize.BeginInit
@@ -116,14 +160,16 @@ Namespace XtraGrid.Views.Base
 
         Friend Overrides Sub OnDataSourceChanged()
             Dim tbl = DataTable
-            If tbl Is Nothing Then Return
-            For Each col As DataColumn In tbl.Columns
-                If Columns(col.ColumnName) Is Nothing Then
-                    Dim gcl As New Columns.GridColumn With {.FieldName = col.ColumnName, .Caption = col.ColumnName, .Visible = True}
-                    gcl.VisibleIndex = Columns.Count
-                    Columns.Add(gcl)
-                End If
-            Next
+            If tbl IsNot Nothing Then
+                For Each col As DataColumn In tbl.Columns
+                    If Columns(col.ColumnName) Is Nothing Then
+                        Dim gcl As New Columns.GridColumn With {.FieldName = col.ColumnName, .Caption = col.ColumnName, .Visible = True}
+                        gcl.VisibleIndex = Columns.Count
+                        Columns.Add(gcl)
+                    End If
+                Next
+            End If
+            If GridControl IsNot Nothing AndAlso GridControl.MainView Is Me Then GridControl.ShowRows(Me, tbl)
         End Sub
 
         ''' <summary>The rows behind the view, whatever the grid's DataSource is.</summary>

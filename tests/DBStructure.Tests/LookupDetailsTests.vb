@@ -77,7 +77,8 @@ Public Class LookupDetailsTests
             box.PopulateDetails(lID)
             Assert.Equal("CITY", box.Text)
             box.PopulateDetails(lID + 100)
-            Assert.Equal(0L, box.ID)
+            ' The box keeps the ID, so its caller can tell a saved record that has gone.
+            Assert.Equal(lID + 100, box.ID)
             Assert.Equal("", box.Text)
             Assert.Equal("", box.Code)
         End Using

@@ -1,0 +1,220 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' Issue 31's slips in the dialogs and their libraries and in the shared classes, each run from its public call
+''' (the dialogs under Xvfb, driven as a user would) on the stand-in database.
+''' </summary>
+Public Class SlipsDialogsSharedTests
+
+    ''' <summary>The calling program, as far as a box's browse asks it for the list of a menu: the list hands back PickedID.</summary>
+    Public Class ListHandsBack
+        Public PickedID As Long
+        Public MenuAsked As String = ""
+        Public Function GetMenuForm(ByVal sMenuKey As String, ByVal bModal As Boolean) As Object
+            MenuAsked = sMenuKey
+            Return New AdvancedSearch.Listing With {.ID = PickedID}
+        End Function
+    End Class
+
+    ''' <summary>A preference group with one field whose default comes from sList (a parameter list), as a site sets it up.</summary>
+    Private Shared Function AddField(typConnection As clsConnectionVars, sField As String, sList As String, Optional lReferenceTableID As Long = 0) As Long
+        Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "DELIVERY", 0)
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [TextField1], [Active], [LastUpdated]) VALUES ('CLIENT_PREFERENCES_FIELDS', @p0, @p0, @p1, @p2, @p3, 1, @p4)", sField, lGroupID, lReferenceTableID, sList, Now)
+        Return lGroupID
+    End Function
+
+    Private Shared Function OpenPreferences(typConnection As clsConnectionVars, lGroupID As Long) As frmClientPreferences
+        Dim frmPreferences As New frmClientPreferences(typConnection) With {.Mode = ICS_Enums.enumFormOpeningMode.FormMode_EDIT, .GroupNameID = lGroupID, .GroupName = "Delivery"}
+        frmPreferences.Show()
+        Return frmPreferences
+    End Function
+
+    Private Shared Function Find(Of T As Control)(frmForm As Form, sName As String) As T
+        Return CType(frmForm.Controls.Find(sName, True).Single(), T)
+    End Function
+
+    ''' <summary>The "..." button of a field's default.</summary>
+    Private Shared Function BrowseButton(frmPreferences As frmClientPreferences, sField As String) As Button
+        Return frmPreferences.Controls.Find("pnlControls", True).Single().Controls.OfType(Of Button)().Single(Function(b) b.Tag.ToString = "BROWSE_" & sField)
+    End Function
+
+    Private Shared Function Saved(typConnection As clsConnectionVars, sField As String) As DataRow
+        Return typConnection.dbcConnector.GetDataTable("SELECT [DefaultID], [DefaultCode], [Hide] FROM [ClientPreferences] WHERE [FieldName] = '" & sField & "'").Rows(0)
+    End Function
+
+    <Fact>
+    Public Sub AReferenceTableDefaultShowsItsCustomerAndTakesTheOneTheProgramsListHandsBack()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lAcmeID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Bakeries')")
+        Dim lBoltID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('BOLT', 'Bolt Freight')")
+        Dim lTableID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField3], [TextField4], [TextField5]) VALUES ('REFERENCE_TABLE', 'CUSTOMER', 'Debtor', 'DebtorNo', 'DebtorName', 'mnuDebtor_Listbox')")
+        Dim lGroupID As Long = AddField(typConnection, "DEFAULT_CUSTOMER", "", lTableID)
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'DEFAULT_CUSTOMER', @p1)", lGroupID, lAcmeID)
+        Dim objProgram As New ListHandsBack With {.PickedID = lBoltID}
+        typConnection.chlHandler.ApplicationObject = objProgram
+
+        Using frmPreferences As frmClientPreferences = OpenPreferences(typConnection, lGroupID)
+            Dim txtDefault As AdvancedTextBox.AdvancedTextBox = Find(Of AdvancedTextBox.AdvancedTextBox)(frmPreferences, "txtDefault_DEFAULT_CUSTOMER")
+            Assert.Equal("ACME", txtDefault.Text)
+            ' As the user does: "...", the customer list hands back Bolt, then Save.
+            BrowseButton(frmPreferences, "DEFAULT_CUSTOMER").PerformClick()
+            Assert.Equal("mnuDebtor_Listbox", objProgram.MenuAsked)
+            Assert.Equal(lBoltID, txtDefault.ID)
+            Assert.Equal("BOLT", txtDefault.Text)
+            Find(Of Button)(frmPreferences, "btnSave").PerformClick()
+        End Using
+
+        Assert.Equal({lBoltID.ToString, "BOLT"}, {Saved(typConnection, "DEFAULT_CUSTOMER")("DefaultID").ToString, Saved(typConnection, "DEFAULT_CUSTOMER")("DefaultCode").ToString})
+        Assert.Matches("^\S+ \S+ stdSaved$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ADefaultWhoseParameterIsGoneIsShownSalmonAndKeptOnSave()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGoneID As Long = TestDatabase.AddParam(typConnection, "STATE", "TAS", 0) + 100
+        Dim lGroupID As Long = AddField(typConnection, "DEFAULT_STATE", "STATE")
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID], [Hide]) VALUES (@p0, 'DEFAULT_STATE', @p1, 0)", lGroupID, lGoneID)
+
+        Using frmPreferences As frmClientPreferences = OpenPreferences(typConnection, lGroupID)
+            Dim txtDefault As AdvancedTextBox.AdvancedTextBox = Find(Of AdvancedTextBox.AdvancedTextBox)(frmPreferences, "txtDefault_DEFAULT_STATE")
+            Assert.Equal(lGoneID, txtDefault.ID)
+            Assert.Equal("", txtDefault.Text)
+            Assert.Equal(Drawing.Color.Salmon, txtDefault.BackColor)
+            ' The user hides the field and saves: the default stays as it was.
+            Find(Of CheckBox)(frmPreferences, "chkHide_DEFAULT_STATE").Checked = True
+            Find(Of Button)(frmPreferences, "btnSave").PerformClick()
+        End Using
+
+        Assert.Equal({lGoneID, 1L}, {CLng(Saved(typConnection, "DEFAULT_STATE")("DefaultID")), CLng(Saved(typConnection, "DEFAULT_STATE")("Hide"))})
+        Assert.Matches("^\S+ \S+ stdSaved$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheBrowseOfAParameterDefaultListsTheParametersAndTakesThePickedOne()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        TestDatabase.AddParam(typConnection, "STATE", "NSW", 0)
+        Dim lVicID As Long = TestDatabase.AddParam(typConnection, "STATE", "VIC", 0)
+        Dim lGroupID As Long = AddField(typConnection, "DEFAULT_STATE", "STATE")
+        Dim sListed As String = ""
+        ' As the user does: once the list is up, read it, pick the second row and Select.
+        Dim tmrUser As New Timer With {.Interval = 100}
+        AddHandler tmrUser.Tick, Sub()
+                                     Dim frmList As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Name = "frmParamListbox")
+                                     If frmList Is Nothing Then Return
+                                     tmrUser.Stop()
+                                     Dim dgvRows As DataGridView = frmList.Controls.OfType(Of DataGridView)().Single()
+                                     sListed = String.Join("/", dgvRows.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells(0).Value.ToString))
+                                     dgvRows.CurrentCell = dgvRows.Rows(1).Cells(0)
+                                     Find(Of Button)(frmList, "btnSelect").PerformClick()
+                                 End Sub
+
+        Using frmPreferences As frmClientPreferences = OpenPreferences(typConnection, lGroupID)
+            tmrUser.Start()
+            BrowseButton(frmPreferences, "DEFAULT_STATE").PerformClick()
+            tmrUser.Stop()
+            Dim txtDefault As AdvancedTextBox.AdvancedTextBox = Find(Of AdvancedTextBox.AdvancedTextBox)(frmPreferences, "txtDefault_DEFAULT_STATE")
+            Assert.Equal("NSW/VIC", sListed)
+            Assert.Equal(lVicID, txtDefault.ID)
+            Assert.Equal("VIC", txtDefault.Text)
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheSchemasOwnPreferenceGroupsListTheirFieldsAndOpenAsListBoxes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "MFG_COST_UPDATE").ID
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'DEFAULT_METHOD', @p1)", lGroupID,
+                                   clsParamVar.GetClass(typConnection, "MFG_COST_UPDATE_GROUPS", ManageParameters.ReturnTypes.Code, "ACTUAL").ID)
+
+        Using frmPreferences As frmClientPreferences = OpenPreferences(typConnection, lGroupID)
+            Assert.Equal("ACTUAL", Find(Of AdvancedTextBox.AdvancedTextBox)(frmPreferences, "txtDefault_DEFAULT_METHOD").Text)
+        End Using
+        ' The groups' list box counts each group's fields; the values' list box lists the saved default.
+        Using frmGroups As New frmClientPreferencesListing(typConnection) With {.Mode = ICS_Enums.enumFormOpeningMode.SelectMode}
+            frmGroups.Show()
+            Dim dtvGroups As DataView = CType(frmGroups.dgListing.DataSource, DataView)
+            Dim sGroups As String() = {"ADDRESS", "BATCH_CARD", "MFG_COST_UPDATE", "SALES_JOURNAL_EXPORT"}
+            Assert.Equal(sGroups.Select(Function(s) s & " 1").ToArray(), dtvGroups.Cast(Of DataRowView).Where(Function(r) sGroups.Contains(r("Code").ToString)).
+                         Select(Function(r) r("Code").ToString & " " & r("Fields").ToString).OrderBy(Function(s) s).ToArray())
+        End Using
+        Using frmValues As New frmClientPrefValuesListing(typConnection) With {.Mode = ICS_Enums.enumFormOpeningMode.Listbox}
+            frmValues.Show()
+            Assert.Equal("ACTUAL", CType(frmValues.dgListing.DataSource, DataView).Cast(Of DataRowView).Single()("DefaultCode").ToString)
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheCostUpdatesProductsAreShownWithATickTheUserCanClear()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dtbProducts As New DataTable
+        dtbProducts.Columns.Add("Selected", GetType(Integer))
+        dtbProducts.Columns.Add("ProductCode", GetType(String))
+        dtbProducts.Columns.Add("CustomerCode", GetType(String))
+        dtbProducts.Rows.Add(1, "WIDGET", "ACME")
+        dtbProducts.Rows.Add(1, "BOLT", "ACME")
+
+        Using frmProducts As New frmCostUpdatePromptProd With {.ConnectionObject = typConnection, .UpdateProducts = New DataView(dtbProducts)}
+            frmProducts.Show()
+            Dim dgvShown As DataGridView = frmProducts.Controls("grdProducts").Controls.OfType(Of DataGridView)().Single()
+            Assert.Equal({"True BOLT ACME", "True WIDGET ACME"}, dgvShown.Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join(" ", r.Cells.Cast(Of DataGridViewCell).Select(Function(c) c.FormattedValue))).ToArray())
+            ' As the user does: clear the first tick, then Save.
+            dgvShown.CurrentCell = dgvShown.Rows(0).Cells("Selected")
+            dgvShown.Rows(0).Cells("Selected").Value = CType(dgvShown.Columns("Selected"), DataGridViewCheckBoxColumn).FalseValue
+            CType(frmProducts.Controls("btnSave"), Button).PerformClick()
+            Assert.Equal({"BOLT 0", "WIDGET 1"}, frmProducts.UpdateProducts.Cast(Of DataRowView).Select(Function(r) r("ProductCode").ToString & " " & r("Selected").ToString).ToArray())
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ATimeTypedWithPmAndADateIsReadBackOnThatDate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Using frmEntry As New Form
+            Dim txtWhen As New DateTimeTextBox With {.ConnectionObject = typConnection}
+            Dim txtNext As New TextBox With {.Top = 40}
+            frmEntry.Controls.AddRange({txtWhen, txtNext})
+            frmEntry.Show()
+            txtWhen.Focus()
+            txtWhen.Text = "230pm120526"
+            txtNext.Focus()
+            Application.DoEvents()
+            Assert.Equal(#2026-05-12 02:30#, txtWhen.GetValue())
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ACostChangeOfAnUnusedRawMaterialOffersItToNoCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs As New Dictionary(Of String, Long)
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)")
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.dbcConnector.Identity)
+        Dim lCakeCoID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('CAKECO', 'Cake Co')")
+        For Each sCode As String In {"FLOUR", "SALT", "CAKE"}
+            lIDs(sCode) = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID], [CustomerID]) VALUES (@p0, @p0, 4, @p1)", sCode, If(sCode = "CAKE", lCakeCoID, 0))
+        Next
+        ' Flour makes Cake Co's cake; salt goes into nothing.
+        Dim lFormulaID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FML_Formula] ([Code], [Active], [ProductID]) VALUES ('CAKE', 1, @p0)", lIDs("CAKE"))
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FML_FormulaLine] ([FormulaID], [ProductID], [Quantity]) VALUES (@p0, @p1, 1)", lFormulaID, lIDs("FLOUR"))
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FML_FormulaProduct] ([ProductID], [FormulaID], [IsDefault]) VALUES (@p0, @p1, 1)", lIDs("CAKE"), lFormulaID)
+        ' The lists the cost update prompt starts with (frmCostUpdatePrompt.GetEmptyProductTable's columns).
+        Dim fnList = Function()
+                         Dim dtbProducts As New DataTable("Table")
+                         For Each sColumn As String In {"ProductID", "CustomerID", "CustomerCode", "CustomerDesc", "ProductCode", "ProductDesc", "RawMaterial", "Selected"}
+                             dtbProducts.Columns.Add(sColumn, If(sColumn.EndsWith("ID"), GetType(Long), If(sColumn.StartsWith("Customer") OrElse sColumn.StartsWith("Product"), GetType(String), GetType(Integer))))
+                         Next
+                         Call New DataSet().Tables.Add(dtbProducts)
+                         Call New CommonLibrary.CommonFunctions().SetDefault(dtbProducts.DataSet, "")
+                         Return New DataView(dtbProducts)
+                     End Function
+        Dim dtvStd As DataView = fnList(), dtvCust As DataView = fnList()
+
+        Call New clsUpdateProductCosts().GetAffectedProducts(New List(Of Long) From {lIDs("FLOUR"), lIDs("SALT")}, eUpdateDocumentType.ProductCost, dtvStd, dtvCust, False, typConnection)
+
+        Assert.Equal({"CAKE CAKECO 0 1", "FLOUR CAKECO 1 0"}, dtvCust.Table.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r("ProductCode"), r("CustomerCode"), r("RawMaterial"), r("Selected"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+End Class
