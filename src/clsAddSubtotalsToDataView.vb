@@ -175,7 +175,7 @@ Public Class clsAddSubtotalsToDataView
             ' Rows are read through the sorted view while the loop runs to the table's row count,
             ' so the view must show every table row.
             Dim objLastDivision As Object = dtvView(0).Item(ColumnToGroupBy)
-            Dim objLastSubDivision As Object = dtvView(0).Item(SubColumnToGroupBy)
+            Dim objLastSubDivision As Object = If(SubColumnToGroupBy = "", Nothing, dtvView(0).Item(SubColumnToGroupBy))
 
             Dim iSpecialSortForRow As Integer = GetSpecialSortValue(0, dtvView)
 
@@ -226,7 +226,7 @@ Public Class clsAddSubtotalsToDataView
                 objLastDivision = dtvView(iCounter).Item(ColumnToGroupBy)
 
                 'Store current value as last value (so we can compare to it in next loop below)
-                objLastSubDivision = dtvView(iCounter).Item(SubColumnToGroupBy)
+                If SubColumnToGroupBy <> "" Then objLastSubDivision = dtvView(iCounter).Item(SubColumnToGroupBy)
 
                 ' This is updated after the group is stored. A subtotal stored on the next pass
                 ' therefore carries the special sort value of its group's last row.

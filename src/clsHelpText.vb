@@ -204,7 +204,7 @@ Public Class clsHelpText
   Public Shared Function IsExist_HelpText(sCode As String, typConnection As clsConnectionVars, Optional lExceptID As Long = 0) As Boolean
     Dim blnIsExist As Boolean = False
     Try
-      Dim strSQL As String = GetSQL_HelpText(typConnection, " WHERE [ControlName] = " & typConnection.dbcConnector.Str2SQL(sCode))
+      Dim strSQL As String = GetSQL_HelpText(typConnection, " WHERE [ControlName] = " & typConnection.dbcConnector.Str2SQL(sCode) & " AND [ID] <> " & lExceptID)
       Dim ds As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)
       Select Case typConnection.dbcConnector.DatasetIsEmpty(ds)
         Case TrueFalseErrorType.True

@@ -102,6 +102,7 @@ Public Class clsTyre
                         typTMS_Tyre.TyreNumber = .Item("TyreNumber").ToString
                         typTMS_Tyre.BatchNumber = .Item("BatchNumber").ToString
                         typTMS_Tyre.BarCode = .Item("BarCode").ToString
+                        typTMS_Tyre.SerialNumber = .Item("SerialNumber").ToString
                         typTMS_Tyre.TypeID = .Item("TypeID")
                         typTMS_Tyre.CaseExpectedRetreads = .Item("CaseExpectedRetreads")
                         typTMS_Tyre.CaseActualRetreads = .Item("CaseActualRetreads")

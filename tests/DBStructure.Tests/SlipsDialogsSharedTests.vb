@@ -217,4 +217,49 @@ Public Class SlipsDialogsSharedTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnEditedTyreKeepsItsSerialNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTyre As cls_TMS_Tyre = FleetJobsTests.SaveTyre(typConnection, Nothing)
+        typTyre.Notes = "Spare"
+
+        Assert.True(clsTyre.UpdateTMS_Tyre(typTyre, typConnection))
+        Assert.Equal("SN1", clsTyre.GetTMS_Tyre(typTyre.ID, typConnection).SerialNumber)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AListingWithoutASubgroupGetsItsGroupsSubtotals()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dtbListing As New DataTable
+        For Each sColumn In {"Sort", "IsSubTotal", "IsGrandTotal", "ColourCode"}
+            dtbListing.Columns.Add(sColumn, GetType(Integer))
+        Next
+        dtbListing.Columns.Add("Debtor", GetType(String))
+        dtbListing.Columns.Add("Amount", GetType(Decimal))
+        For Each oRow In {({"BOLT", 7D}), ({"ACME", 5D}), ({"ACME", 10D})}
+            dtbListing.Rows.Add(0, 0, 0, 0, oRow(0), oRow(1))
+        Next
+        Dim dtvListing As New DataView(dtbListing)
+
+        Call New clsAddSubtotalsToDataView(New List(Of String) From {"Amount"}, clsAddSubtotalsToDataView.eSubTotalLocation.BelowRows, "Debtor", "", "", typConnection).AddSubTotalsToDataView(dtvListing)
+
+        Dim fnFlag = Function(r As DataRowView, sColumn As String) CInt(Val(r(sColumn).ToString))
+        Assert.Equal({"ACME 15", "BOLT 7", "Total 22"}, dtvListing.Cast(Of DataRowView).Where(Function(r) fnFlag(r, "IsSubTotal") + fnFlag(r, "IsGrandTotal") > 0).
+                     Select(Function(r) If(fnFlag(r, "IsGrandTotal") = 1, "Total", r("Debtor").ToString) & " " & CDec(r("Amount")).ToString("0")).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AHelpTextIsNoDuplicateOfItself()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typHelp As New cls_HelpText With {.ControlName = "frmInvoice.txtDueDate", .icsDefault = "The date payment is due."}
+        Assert.True(clsHelpText.InsertHelpText(typHelp, typConnection))
+        Dim lID As Long = clsHelpText.GetHelpText(" WHERE [ControlName] = 'frmInvoice.txtDueDate'", typConnection).ID
+
+        Assert.False(clsHelpText.IsExist_HelpText("frmInvoice.txtDueDate", typConnection, lID))
+        Assert.True(clsHelpText.IsExist_HelpText("frmInvoice.txtDueDate", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
