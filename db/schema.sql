@@ -12847,7 +12847,7 @@ CREATE PROCEDURE [dbo].[InsertPurchaseOrder] @PrincipalID INT, @WarehouseID INT,
 AS
 BEGIN
     INSERT INTO PurchaseOrder (PrincipalID, WarehouseID, SupplierID, Reference, DeliveryDocketNo, EnteredByID, LastUpdatedByID, OrderDate, DateCreated, LastUpdated, StatusID, BuyExchangeRate, BuyExchangeRateOrig)
-    VALUES (@PrincipalID, @WarehouseID, @SupplierID, ISNULL(@Reference, ''), @UserID, @UserID, @UserID, GETDATE(), GETDATE(), GETDATE(),
+    VALUES (@PrincipalID, @WarehouseID, @SupplierID, ISNULL(@Reference, ''), ISNULL(@DeliveryDocketNo, ''), @UserID, @UserID, GETDATE(), GETDATE(), GETDATE(),
         ISNULL((SELECT MIN(ID) FROM Param WHERE Param = 'PURCHASE_ORDER_STATUS' AND NumField1 = 1), 0), 1, 1)
 END
 GO

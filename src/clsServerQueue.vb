@@ -2148,8 +2148,8 @@ Public Class clsServerQueue
 
             End Select
 
+            If clsParamVar.GetEnum(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(lBulkSlipID, typConnection).StatusID, ReturnTypes.NumField1, False) = eCustOrdPhysicalStatus.Deleted Then Return True
             bSuccess = typConnection.dbcConnector.BeginTransaction
-            If clsCustomerOrderBulkSlip.GetCustomerOrderBulkSlip(lBulkSlipID, typConnection).StatusID = eCustOrdPhysicalStatus.Deleted Then Return True
             If bSuccess = False Then Return False
             'Update tables
 
@@ -2362,7 +2362,9 @@ Public Class clsServerQueue
 #Region "Purchase Order"
     ''' <summary>
     ''' Saves staged receipt rows that are not tied to an existing order line (PurchaseOrderLineID 0
-    ''' or less) as new lines, passing 0 as the line ID. Rows with zero QtyReceived are skipped.
+    ''' or less) as new lines of lPurchaseOrderID, passing 0 as the line ID. The rows are found by
+    ''' the staged order's ID (dtsPurchaseOrder), which for an order made on the handheld is not
+    ''' the new order's. Rows with zero QtyReceived are skipped.
     ''' Returns True when there is nothing to save.
     ''' </summary>
     Private Shared Function SaveNewPurchaseOrderLines(dtsPurchaseOrder As DataSet, lPurchaseOrderID As Long, bIsPartReceived As Boolean, typConnection As clsConnectionVars)
@@ -2370,7 +2372,7 @@ Public Class clsServerQueue
         Dim sSQL As String
         Try
 
-            sSQL = "SELECT * FROM ServerPurchaseOrderBinLine WHERE PurchaseOrderID = " & lPurchaseOrderID.ToString & " AND PurchaseOrderLineID <= 0 "
+            sSQL = "SELECT * FROM ServerPurchaseOrderBinLine WHERE PurchaseOrderID = " & dtsPurchaseOrder.Tables(0).Rows(0).Item("PurchaseOrderID").ToString & " AND PurchaseOrderLineID <= 0 "
             Dim dtsPurchaseOrderBin As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             If typConnection.dbcConnector.DatasetIsEmpty(dtsPurchaseOrder) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -2592,11 +2594,17 @@ Public Class clsServerQueue
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Return False
             End If
-            ' After the commit, the new order is reloaded, set to Created with the staged receipt
-            ' date and user, and saved again. AssignedToID is cleared before each save.
+            ' After the commit, the new order is reloaded with its lines, given the staged number and
+            ' dates, set to Created with the staged receipt date and user, and saved again.
+            ' AssignedToID is cleared before each save.
             If bIsNewPurchaseOrder Then
                 Dim typnewPurchaseOrder = clsPurchaseOrder.GetPurchaseOrderDetails(lPurchaseOrderID, typConnection, True)
                 With typnewPurchaseOrder
+                    .OrderNo = typPurchaseOrder.OrderNo
+                    .BackOrderNo = typPurchaseOrder.BackOrderNo
+                    .OrderDate = typPurchaseOrder.OrderDate
+                    .DateWanted = typPurchaseOrder.DateWanted
+                    .AllowBackorderFlag = typPurchaseOrder.AllowBackorderFlag
                     .ReceiptDate = rowPurchaseOrder.Item("ReceiptDate")
                     .ActualReceiptDate = rowPurchaseOrder.Item("ReceiptDate")
                     .ReceiptedByID = rowPurchaseOrder.Item("UserID")

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The kind of order a shipment detail row belongs to.
+''' The kind of order a shipment detail row belongs to: the ReferenceType value its readers filter on.
 ''' </summary>
 Public Enum eOrderShipmentReferenceID
-    CustomerOrder = 1
+    CustomerOrder = ReferenceType.CUSTOMERORDER
 End Enum

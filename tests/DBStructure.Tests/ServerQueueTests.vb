@@ -6,13 +6,13 @@
 Public Class ServerQueueTests
 
     ''' <summary>Runs an INSERT with parameters and returns the new row's ID.</summary>
-    Private Shared Function Insert(ByVal typConnection As clsConnectionVars, ByVal sSQL As String, ByVal hshParameters As Hashtable) As Long
+    Friend Shared Function Insert(ByVal typConnection As clsConnectionVars, ByVal sSQL As String, ByVal hshParameters As Hashtable) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL(sSQL, hshParameters))
         Return typConnection.dbcConnector.Identity
     End Function
 
     ''' <summary>One value read back with parameters.</summary>
-    Private Shared Function Value(ByVal typConnection As clsConnectionVars, ByVal sSQL As String, Optional ByVal hshParameters As Hashtable = Nothing) As Object
+    Friend Shared Function Value(ByVal typConnection As clsConnectionVars, ByVal sSQL As String, Optional ByVal hshParameters As Hashtable = Nothing) As Object
         Return typConnection.dbcConnector.GetDataSet(sSQL, hshParameters).Tables(0).Rows(0)(0)
     End Function
 
@@ -27,7 +27,7 @@ Public Class ServerQueueTests
     ''' A connection with automatic geocoding off and the customer order statuses; product 31 of principal 3 in warehouse 4 with 500 on
     ''' hand, 100 of batch L1 in bin 10 and 30 in bin 11, and its carton of 12 (returns the carton's ProdAltUOM ID).
     ''' </summary>
-    Private Shared Function ConnectWithStock(ByRef lCartonID As Long) As clsConnectionVars
+    Friend Shared Function ConnectWithStock(ByRef lCartonID As Long) As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
         Insert(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
@@ -47,7 +47,7 @@ Public Class ServerQueueTests
     End Function
 
     ''' <summary>A saved order of principal 3 for customer 12 from warehouse 4, Entered: one line of product 31, iCartons cartons.</summary>
-    Private Shared Function SaveOrder(ByVal typConnection As clsConnectionVars, ByVal lCartonID As Long, ByVal iCartons As Integer) As cls_CustomerOrder
+    Friend Shared Function SaveOrder(ByVal typConnection As clsConnectionVars, ByVal lCartonID As Long, ByVal iCartons As Integer) As cls_CustomerOrder
         Dim typOrder As New cls_CustomerOrder With {.OrderDate = New Date(2026, 7, 1), .PrincipalID = 3, .CustomerID = 12, .CustomerReference = "PO-900", .WarehouseID = 4,
                                                     .OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1, False),
                                                     .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
@@ -57,7 +57,7 @@ Public Class ServerQueueTests
     End Function
 
     ''' <summary>A handheld's pick of an order, queued: the header (dispatch bin 90) and one picked batch L1 of the line, in cartons, at the line's bin, taken from the stock bin.</summary>
-    Private Shared Sub QueuePick(ByVal typConnection As clsConnectionVars, ByVal typOrder As cls_CustomerOrder, ByVal iAction As Integer, ByVal decCartons As Decimal, ByVal lBinID As Long, ByVal lStockBinID As Long)
+    Friend Shared Sub QueuePick(ByVal typConnection As clsConnectionVars, ByVal typOrder As cls_CustomerOrder, ByVal iAction As Integer, ByVal decCartons As Decimal, ByVal lBinID As Long, ByVal lStockBinID As Long)
         Dim hshPick As New Hashtable From {{"@OrderID", typOrder.ID}, {"@LineID", typOrder.CustomerOrderLines(0).ID}, {"@Ordered", typOrder.CustomerOrderLines(0).QtyOrdered}, {"@Picked", decCartons},
                                            {"@BinID", lBinID}, {"@StockBinID", lStockBinID}, {"@Type", CInt(eServerQueueReferenceType.CustomerOrder)}, {"@Action", iAction}}
         Insert(typConnection, "INSERT INTO [ServerCustomerOrderPick] ([CustomerOrderID], [DispatchBinID], [Notes], [UserID]) VALUES (@OrderID, 90, 'Left at dock 2', 1)", hshPick)
