@@ -355,7 +355,7 @@ Public Class clsPurchaseOrderCostDetail
     Public Shared Function GetPurchaseOrderCostDetail(ByVal lPurchaseOrderCostDetailID As Long, ByVal typConnection As clsConnectionVars) As cls_PurchaseOrderCostDetail
         GetPurchaseOrderCostDetail = New cls_PurchaseOrderCostDetail
         Try
-            GetPurchaseOrderCostDetail = GetPurchaseOrderCostDetail(" WHERE [ID] = " & lPurchaseOrderCostDetailID, typConnection)
+            GetPurchaseOrderCostDetail = GetPurchaseOrderCostDetail(" WHERE PurchaseOrderCostDetail.[ID] = " & lPurchaseOrderCostDetailID, typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try

@@ -1138,7 +1138,24 @@ Public Class clsSalesOrder_Template
     Public Shared Function GetSalesOrderFromSalesTemplate(typSalesTemplate As cls_SalesOrder, lPhysicalStatusID_Confirmed As Long, typConnection As clsConnectionVars) As cls_SalesOrder
 
         Dim typNewSalesOrder As New cls_SalesOrder
-
+        Try
+            ' Copy the template to a new, unsaved order, as a quote is copied
+            typNewSalesOrder = typSalesTemplate.Clone(typConnection)
+            With typNewSalesOrder
+                .OperationalStatusID = lPhysicalStatusID_Confirmed
+                .OrderPrinted = 0
+                ' The lines are not tied to the template's line rows and take the order's warehouse.
+                For l As Integer = 0 To .SalesOrderLines.Length - 1
+                    With .SalesOrderLines(l)
+                        .ID = 0
+                        ._OrigProductID = 0
+                        .WarehouseID = typNewSalesOrder.WarehouseID
+                    End With
+                Next
+            End With
+        Catch ex As Exception
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+        End Try
         Return typNewSalesOrder
 
     End Function

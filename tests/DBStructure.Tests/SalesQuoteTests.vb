@@ -2,7 +2,7 @@
 Public Class SalesQuoteTests
 
     ''' <summary>A connection whose ADDRESS preferences switch automatic geocoding off, so saving an address calls no geocoder.</summary>
-    Private Shared Function ConnectWithoutGeocoding() As clsConnectionVars
+    Friend Shared Function ConnectWithoutGeocoding() As clsConnectionVars
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "ADDRESS").ID
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",

@@ -74,6 +74,44 @@ Public Class SlipsOrdersManufacturingFinanceTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SalesTemplateGivesAnOrderWithItsCustomerStatusAndLines()
+        Dim typConnection As clsConnectionVars = SalesQuoteTests.ConnectWithoutGeocoding()
+        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_TEMPLATE", "SalesOrder_Template", "OrderNo", "ST")
+        Dim lCartonID As Long = SalesQuoteTests.AddStockedProduct(typConnection)
+        Dim typTemplate As cls_SalesOrder = SalesQuoteTests.NewOrder(lCartonID)
+        typTemplate.SalesOrderLines = {typTemplate.SalesOrderLines(0), New cls_SalesOrderLine With {.LineNumber = "2", .ProductID = 31, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 2, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 5}}
+        Assert.Equal("ST0001", clsSalesOrder_Template.InsertSalesOrder(typTemplate, typConnection))
+        Dim typRead As cls_SalesOrder = clsSalesOrder_Template.GetSalesOrderDetail(typTemplate.ID, typConnection)
+
+        Dim typOrder As cls_SalesOrder = clsSalesOrder_Template.GetSalesOrderFromSalesTemplate(typRead, 77, typConnection)
+
+        Assert.Equal(12L, typOrder.CustomerID)
+        Assert.Equal(77L, typOrder.OperationalStatusID)
+        Assert.Equal({5.0, 2.0}, typOrder.SalesOrderLines.Select(Function(l) CDbl(l.QtyOrdered)).OrderByDescending(Function(d) d).ToArray)
+        ' The lines are new ones of the order, from its warehouse.
+        Assert.All(typOrder.SalesOrderLines, Sub(l)
+                                                 Assert.Equal(0L, l.ID)
+                                                 Assert.Equal(4L, l.WarehouseID)
+                                             End Sub)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderCostIsFoundByItsID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typCost As New cls_PurchaseOrderCostDetail With {.PurchaseOrderID = 5, .PurchaseCostID = TestDatabase.AddParam(typConnection, "PURCHASE_COST", "FREIGHT", 0), .CostResult = 42.5}
+        Assert.True(clsPurchaseOrderCostDetail.InsertPurchaseOrderCostDetail(typCost, typConnection))
+        Dim lCostID As Long = CLng(ServerQueueTests.Value(typConnection, "SELECT [ID] FROM [PurchaseOrderCostDetail]"))
+
+        Dim typRead As cls_PurchaseOrderCostDetail = clsPurchaseOrderCostDetail.GetPurchaseOrderCostDetail(lCostID, typConnection)
+
+        Assert.Equal(lCostID, typRead.ID)
+        Assert.Equal(42.5, typRead.CostResult)
+        Assert.Equal("FREIGHT", typRead._CostCode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 #End Region
 
 End Class
