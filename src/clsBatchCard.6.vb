@@ -113,7 +113,7 @@ Partial Public Class clsBatchCard
         Try
             Dim sError As String = ""
             Dim typCapacityBreach As New clsCapacityBreach
-            Dim sUOMWC As String = clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, typFMWC.CapacityUOMID)
+            Dim sUOMWC As String = clsParamVar.GetValue(typConnection, "UNIT_OF_MEASURE", ManageParameters.ReturnTypes.ID, typFMWC.CapacityUOMID, ManageParameters.ReturnTypes.Code)
             Dim decWastage As Decimal = 0
             ' Capacity is judged on the card's formula quantity plus wastage (for a sub-batch,
             ' the simulated sub-batch card). decBatchQuantity is only recorded as OrigQty.
@@ -286,9 +286,9 @@ Partial Public Class clsBatchCard
                 ' This strips the wastage back out of the line quantity. For example, 1050 with 5%
                 ' gives 1000.
                 decThisQty = decThisQty * 100 / (100 + decWastage)
-                ' Each fixed-size card is set to the full maximum. A remainder above 0.1 in the
-                ' line's UOM adds one more card.
-                iNumberBatchCards = gcmlFunction.RoundNumber(decThisQty / decMaxQty, 0)
+                ' Each fixed-size card is set to the full maximum: one card for each whole
+                ' maximum, and a remainder above 0.1 in the line's UOM adds one more card.
+                iNumberBatchCards = Int(decThisQty / decMaxQty)
                 If decThisQty Mod decMaxQty > 0.1 Then
                     iNumberBatchCards = iNumberBatchCards + 1
                 End If

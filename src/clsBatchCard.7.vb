@@ -105,15 +105,14 @@ Partial Public Class clsBatchCard
             'Then ignore the Workcentres capacity and just create a cls_FML_BatchCard record for each mutlplier
             If fmwcFMWorkCentre.MinQuantity = fmwcFMWorkCentre.MaxQuantity And fmwcFMWorkCentre.MinQuantity > 0 Then
                 ' Fixed-size work centre: every batch is made at full capacity, so the total can
-                ' exceed the input. For example, 230 at a capacity of 100 gives 2.3, which rounds
-                ' to 2. The remainder is 30, which is more than 0.1, so 3 batches of 100 are made.
+                ' exceed the input. For example, 280 at a capacity of 100 gives 2 whole batches.
+                ' The remainder is 80, which is more than 0.1, so 3 batches of 100 are made.
                 ' If the converted capacity is 0, the Decimal division throws and the catch
                 ' returns False.
-                lNumFormulas = CInt(gcmlFunction.RoundNumber((decInputQty / decWorkcentresCap), 0))
-                'Calculate if there is any remainder (capped at the max)
+                lNumFormulas = CInt(Int(decInputQty / decWorkcentresCap))
+                'Calculate if there is any remainder
                 Dim decRemainder As Decimal
                 decRemainder = decInputQty Mod decWorkcentresCap
-                If decRemainder > decWorkcentresCap / 2 And decRemainder > 1 Then decRemainder = decWorkcentresCap - decRemainder
                 ' A remainder of 0.1 or less is absorbed without an extra batch.
                 If decRemainder > 0.1 Then lNumFormulas = lNumFormulas + 1
 

@@ -144,6 +144,7 @@ Public Class clsFMWorkCentre
             If bResult = True Then
                 sSQL = GetSQL_Insert_FML_FMWorkCentre(typFML_FMWorkCentre, typConnection)
                 bResult = typConnection.dbcConnector.ExecTransaction(sSQL)
+                If bResult Then typFML_FMWorkCentre.ID = typConnection.dbcConnector.Identity
             End If
 
             

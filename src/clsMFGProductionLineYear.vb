@@ -90,10 +90,10 @@ Public Class clsMFGProductionLineYear
                     '---------------------------------------------------------------------
                     For iIndex As Integer = 0 To ._Calendar.Length - 1
                         If ._Calendar(iIndex).DefaultDailyStages = 0 Then
-                            ._Calendar(iIndex).DefaultDailyStages = decDefaultDailyQty
+                            ._Calendar(iIndex).DefaultDailyStages = decDefaultDailyStages
                         End If
                         If ._Calendar(iIndex).DefaultDailyQty = 0 Then
-                            ._Calendar(iIndex).DefaultDailyQty = decDefaultDailyStages
+                            ._Calendar(iIndex).DefaultDailyQty = decDefaultDailyQty
                         End If
                         sSQL = sSQL & clsMFGProductionLineCalendar.GetSQL_Insert_MFG_ProductionLineCalendar(._Calendar(iIndex), typConnection, " @GLYearID ") & vbCrLf
                         ' Days are inserted straight after their period, all tied to the same new
@@ -112,10 +112,10 @@ Public Class clsMFGProductionLineYear
                     'update all but save only the new periods
                     For iIndex As Integer = 0 To ._Calendar.Length - 1
                         If ._Calendar(iIndex).DefaultDailyStages = 0 Then
-                            ._Calendar(iIndex).DefaultDailyStages = decDefaultDailyQty
+                            ._Calendar(iIndex).DefaultDailyStages = decDefaultDailyStages
                         End If
                         If ._Calendar(iIndex).DefaultDailyQty = 0 Then
-                            ._Calendar(iIndex).DefaultDailyQty = decDefaultDailyStages
+                            ._Calendar(iIndex).DefaultDailyQty = decDefaultDailyQty
                         End If
                         ' In this branch the year already exists. Periods with ID 0 are inserted
                         ' without days; saved periods are updated.

@@ -180,6 +180,17 @@ Public Class clsMasterBatch
         Try
 
             Dim lNumLines As Integer = typFML_MasterBatch.BatchLines.Length
+            ' One entry a formula, keyed by FormulaID: the work centre of its first card, or the
+            ' formula's default one when the card names none.
+            For iLine As Integer = 0 To lNumLines - 1
+                With typFML_MasterBatch.BatchLines(iLine)
+                    If Not colFMWorkCentres.ContainsKey(.FormulaID) Then
+                        Dim lFMWorkCentreID As Long = .FMWorkCentreID
+                        If lFMWorkCentreID = 0 Then lFMWorkCentreID = clsFMWorkCentre.GetFMWorkCentreID(.FormulaID, typConnection)
+                        colFMWorkCentres.Add(.FormulaID, clsFMWorkCentre.GetFML_FMWorkCentre(lFMWorkCentreID, typConnection, True))
+                    End If
+                End With
+            Next
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -978,15 +989,12 @@ Public Class clsMasterBatch
             Dim decRemainder As Decimal
             ' For a fixed-size work centre (Min equals Max and is above zero) every card gets
             ' exactly the maximum, and only the number of cards varies. Example with a maximum of
-            ' 100: 230 gives 2 batches with a remainder of 30. Since 30 is above 0.1, a third
+            ' 100: 280 gives 2 whole batches with a remainder of 80. Since 80 is above 0.1, a third
             ' batch is added, giving three cards of 100. A remainder of 0.1 or less is ignored, so
             ' 200.05 stays at two cards.
             If typFMWorkCentre.MinQuantity = typFMWorkCentre.MaxQuantity And typFMWorkCentre.MinQuantity > 0 Then
-                lNumBatches = gcmlFunction.RoundNumber(decBatchQty / dblMaxBatchBatchCardQty, 0)
+                lNumBatches = Int(decBatchQty / dblMaxBatchBatchCardQty)
                 decRemainder = CDec((decBatchQty Mod dblMaxBatchBatchCardQty))
-                If decRemainder > CDec(dblMaxBatchBatchCardQty) / 2 And decRemainder > 1 Then
-                    decRemainder = CDec(dblMaxBatchBatchCardQty) - decRemainder
-                End If
                 If decRemainder > 0.1 Then
                     lNumBatches += 1
                 End If
@@ -1813,7 +1821,8 @@ ExitFrom:
                                              Optional ByRef lblProgress As System.Windows.Forms.Label = Nothing) As Boolean
         Dim bReturn As Boolean
         Try
-            ' Checks run before the transaction. A batch with a card past the entered and forecast
+            ' Checks run before the transaction. A batch whose status is no longer the one the
+            ' caller expected (when it gives one), with a card past the entered and forecast
             ' states, or one that is locked, cannot be deleted, and its schedules must be cleared
             ' first (ClearSchedules may prompt). The row delete, the orphan repair and the
             ' cancelling of every card then share one transaction, so any failure rolls all of
@@ -1822,6 +1831,12 @@ ExitFrom:
             Dim dstBatchCards As DataSet
             Dim strError As String = ""
             Dim strSQL As String = ""
+
+            '#0 Has another person got this one in the meantime ?
+            If lExpectedStatusID <> 0 AndAlso typMasterBatch.StatusID <> lExpectedStatusID Then ' The record has recently changed
+                typConnection.chlHandler.MLMsg_Handler("clsMasterBatch_1", MsgBoxStyle.Exclamation) 'Cannot complete this action as another user has already amended this record
+                Return False
+            End If
 
             '#1 Are any batch lines scheduled ?
             If typMasterBatch._MasterBatchLineNotScheduled Then

@@ -98,6 +98,7 @@ Public Class clsQAMasterProperties
             sSQL = ""
             sSQL = clsQAMasterProperties.GetSQL_Insert_QA_MasterProperties(typQA_MasterProperties, typConnection)
             InsertQA_MasterProperties = typConnection.dbcConnector.ExecSQL(sSQL)
+            If InsertQA_MasterProperties Then typQA_MasterProperties.ID = typConnection.dbcConnector.Identity
             If Not InsertQA_MasterProperties Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
                     typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)

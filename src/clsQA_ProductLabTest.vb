@@ -72,6 +72,7 @@ Public Class clsQA_ProductLabTest
 
             sSQL = GetSQL_Insert_QA_ProductLabTest(typQA_ProductLabTest, typConnection)
             InsertQA_ProductLabTest = typConnection.dbcConnector.ExecSQL(sSQL)
+            If InsertQA_ProductLabTest Then typQA_ProductLabTest.ID = typConnection.dbcConnector.Identity
             If Not InsertQA_ProductLabTest Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If

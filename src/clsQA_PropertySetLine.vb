@@ -131,10 +131,10 @@ Public Class clsQA_PropertySetLine
             po_QA_PropertySetLine.MasterPropertyID = dtsRow.Item("MasterPropertyID")
             po_QA_PropertySetLine.DisplayOrder = dtsRow.Item("DisplayOrder")
             ' These three columns come from LEFT JOINs and are NULL when the master property
-            ' or category row is missing.
-            po_QA_PropertySetLine._Property = dtsRow.Item("Property")
-            po_QA_PropertySetLine._Description = dtsRow.Item("Description")
-            po_QA_PropertySetLine._CategoryText = dtsRow.Item("CategoryText")
+            ' or category row is missing; a NULL is read as empty text.
+            po_QA_PropertySetLine._Property = dtsRow.Item("Property").ToString
+            po_QA_PropertySetLine._Description = dtsRow.Item("Description").ToString
+            po_QA_PropertySetLine._CategoryText = dtsRow.Item("CategoryText").ToString
 
             'clear our objects
             dtsRow = Nothing
