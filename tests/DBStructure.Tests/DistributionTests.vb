@@ -299,9 +299,8 @@ Public Class DistributionTests
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
         Dim lInventoryMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "INVENTORY_VALUE", 0)
         Dim lIssueMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "OTHER_ISSUE", 0)
-        Dim lJournalTypeID As Long = AddParam(typConnection, "JOURNAL_TYPE", "STOCK", 30)
-        ' The stock document type (its ID is the rows' DocumentType): journal type, and the GL matrix of its account.
-        Dim lDocTypeID As Long = AddParam(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", "OTHER_ISSUE", lJournalTypeID)
+        ' The stock document type, keyed (NumField1) by the number the rows' DocumentType holds, and the GL matrix of its account.
+        Dim lDocTypeID As Long = AddParam(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", "OTHER_ISSUE", eStockDistributionType.OtherIssue)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [ID] = @ID", New Hashtable From {{"@MatrixID", lIssueMatrixID}, {"@ID", lDocTypeID}}))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'STORE_STOCK_VALUE_IN_GL', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger With {.WarehouseLocationID = 3,
@@ -313,13 +312,13 @@ Public Class DistributionTests
                 dtlRows.Columns.Add(sColumn, GetType(Decimal))
             Next
             dtlRows.Columns.Add("DocumentDate", GetType(Date))
-            dtlRows.Rows.Add(0, 7, 55, lDocTypeID, 10, 2.5, 0, 0, 1, Today)
+            dtlRows.Rows.Add(0, 7, 55, eStockDistributionType.OtherIssue, 10, 2.5, 0, 0, 1, Today)
             Dim lstJournalIDs As New List(Of Long)
 
             Assert.True(New clsDistributions_Inventory().GenerateDistributions(dtlRows, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
 
             Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
-            Assert.Equal(lJournalTypeID, typJournal.JournalTypeID)
+            Assert.Equal("OTHER_ISSUE", typJournal.JournalDescription)
             Assert.Equal(lPeriodID, typJournal.GL_PeriodID)
             Assert.Equal(25.0, typJournal.Amount)
             Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [GL_LocationID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [Amount]")

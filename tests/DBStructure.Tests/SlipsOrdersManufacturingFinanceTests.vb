@@ -311,4 +311,44 @@ Public Class SlipsOrdersManufacturingFinanceTests
 
 #End Region
 
+#Region "Finance"
+
+    <Fact>
+    Public Sub PurchaseOrderReceiptIsDistributedFromItsDocumentTypesAccountToInventory()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        DistributionTests.AddDistributionSetUp(typConnection)
+        Dim lInventoryMatrixID As Long = TestDatabase.AddParam(typConnection, "GL_MATRIX_NAME", "INVENTORY_VALUE", 0)
+        Dim lReceiptMatrixID As Long = TestDatabase.AddParam(typConnection, "GL_MATRIX_NAME", "GOODS_RECEIVED", 0)
+        ' The code list's row of purchase order receipts, keyed (NumField1) by the number the stock rows' DocumentType holds; NumField2 its GL matrix.
+        Dim lDocTypeID As Long = TestDatabase.AddParam(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", "PO_RECEIPT", eStockDistributionType.PurchaseOrderReceived)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [ID] = @ID", New Hashtable From {{"@MatrixID", lReceiptMatrixID}, {"@ID", lDocTypeID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'STORE_STOCK_VALUE_IN_GL', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger With {.WarehouseLocationID = 3,
+            .MatrixAccounts = New Dictionary(Of Long, Long) From {{lInventoryMatrixID, 14}, {lReceiptMatrixID, 61}}}}, typConnection)
+        Try
+            ' 10 of product 7 received on order 55 at 2.50 into warehouse 1, not invoiced, its cost not changed.
+            Dim dtlRows As New DataTable
+            For Each sColumn As String In {"DistributionID", "ProductID", "DocumentID", "DocumentType", "Quantity", "ProductCost", "IsReversed", "DistributedAmount", "WarehouseID",
+                                           "InvoiceDistributionAmount", "ReceivedDistributionAmount", "CostsNotUpdated"}
+                dtlRows.Columns.Add(sColumn, GetType(Decimal))
+            Next
+            dtlRows.Columns.Add("DocumentDate", GetType(Date))
+            dtlRows.Rows.Add(0, 7, 55, eStockDistributionType.PurchaseOrderReceived, 10, 2.5, 0, 0, 1, 0, 0, YesNoType.Yes, Today)
+            Dim lstJournalIDs As New List(Of Long)
+
+            Assert.True(New clsDistributions_Inventory().GenerateDistributions(dtlRows, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim lJournalID As Long = Assert.Single(lstJournalIDs)
+            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [GL_LocationID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [Amount]")
+            Assert.Equal({"61:3:-25", "14:3:25"}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0)) & ":" & CLng(r(1)) & ":" & CDec(r(2)).ToString("0.##")).ToArray())
+            Assert.Equal("PO_RECEIPT", clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).JournalDescription)
+            Assert.Equal(25D, CDec(ServerQueueTests.Value(typConnection, "SELECT [DistributedAmount] FROM [WMS_StockDistribution]")))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
+#End Region
+
 End Class
