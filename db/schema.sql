@@ -14863,6 +14863,61 @@ GO
 -- ---- Print layouts: transport, services and shared printouts ----
 
 -- ---- Print layouts: warehouse and manufacturing printouts ----
+-- Each printout's sections (Param list <printout>_PRINT_FORMAT: Code the section the code asks for, TextField4 its
+-- layout fragment, NumField1 its height in mm, NumField2 the page height where the code reads it). The sections of
+-- one page join into one REPORT: the header opens it, the footer closes it, and each element's Y is mm from the
+-- page's top (a line's Y is the %LineY1% the code fills in). Each fragment keeps within TextField4's 255 characters,
+-- so a section carries the document's own fields rather than every field the code can fill in. The warehouse
+-- invoice (clsWMS_InvoicePrint): its summary page and its document pages.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+    ('WMS_INVOICE_PRINT_FORMAT', 'SummaryHeader', 'SummaryHeader', '<REPORT><HEADER><LABEL X="150" Y="10">%InvNo%</LABEL><LABEL X="10" Y="10">%DocumentType% %Reprint% %InvoiceLabel% %InvDate%</LABEL><LABEL X="10" Y="16">%CompName% %CompABN%</LABEL><LABEL X="10" Y="26">%CustName% %CustAddressDetails%</LABEL></HEADER>', 50, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'SummaryLineDetail', 'SummaryLineDetail', '<BODY><LABEL X="10" Y="%LineY1%">%RefDate% %Reference% %Details% %UOM%</LABEL><LABEL X="120" Y="%LineY1%">%Quantity% x %UnitPrice%</LABEL><LABEL X="170" Y="%LineY1%">%ExtPrice%</LABEL></BODY>', 6, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'AdjustmentSummaryMessage', 'AdjustmentSummaryMessage', '<BODY><LABEL X="10" Y="%LineY1%">Adjusts %InvoiceNo%</LABEL></BODY>', 6, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'SummaryFooter', 'SummaryFooter', '<FOOTER><LABEL X="10" Y="262">%InvoiceLabel% %InvNo% %InvMessage%</LABEL><LABEL X="120" Y="262">%SubTotal% + GST %GST% = %Total%</LABEL><LABEL X="10" Y="274">%CompBankName% %CompAccountName% %CompBSB% %CompBankAccount%</LABEL></FOOTER></REPORT>', 40, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'AdjustmentSummaryFooter', 'AdjustmentSummaryFooter', '<FOOTER><LABEL X="10" Y="262">%InvoiceLabel% %InvNo% %InvMessage%</LABEL><LABEL X="120" Y="262">%SubTotal% + GST %GST% = %Total%</LABEL><LABEL X="10" Y="274">%CompBankName% %CompAccountName% %CompBSB% %CompBankAccount%</LABEL></FOOTER></REPORT>', 40, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'DocumentHeader', 'DocumentHeader', '<REPORT><HEADER><LABEL X="150" Y="9">%InvoiceNo%</LABEL><LABEL X="10" Y="9">%DocumentType% %Reprint% %InvoiceDate%</LABEL><LABEL X="10" Y="16">%CompName% %CompanyABN%</LABEL><LABEL X="10" Y="26">%CustNo% %CustName% %TermsDesc%</LABEL></HEADER>', 50, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'InvoiceLine', 'InvoiceLine', '<BODY><LABEL X="10" Y="%LineY1%">%DocumentDate% %DocumentNo% %CustomerRef%</LABEL><LABEL X="90" Y="%LineY1%">%ShipTo% %Suburb% %ChargeZone% %ExtraChargeNotes%</LABEL></BODY>', 6, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'SubLine', 'SubLine', '<BODY><LABEL X="15" Y="%LineY1%">%Reference% %Description% %ProductGroup% %Qty% %ProductUOM%</LABEL><LABEL X="100" Y="%LineY1%">%ServiceDesc% %ChargeQuantity% %ChargeUOM% %ChargeRate%</LABEL><LABEL X="175" Y="%LineY1%">%Amount%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'LineFooter', 'LineFooter', '<BODY><LABEL X="100" Y="%LineY2%">%TotalAmount% + GST %TotalGST% = %TotalIncGST%</LABEL></BODY>', 7, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'StorageProductHeader', 'StorageProductHeader', '<BODY><LABEL X="20" Y="%LineY@0%">Storage</LABEL></BODY>', 5, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'StorageSummaryLine', 'StorageSummaryLine', '<BODY><LABEL X="20" Y="%LineY1%">%BinCode% %BinClassCode% %ProdGrpCode% %SOHQuantity% %Pallets% %ChargePallets% %TotalCubic%</LABEL><LABEL X="150" Y="%LineY1%">%ChargeRate% %ChargeTotal%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'StorageProductLine', 'StorageProductLine', '<BODY><LABEL X="25" Y="%LineY1%">%ProductCode% %ShortDescription% %SOHQty% %CalcPallets% %DespatchSOHQty% %DespatchPallets%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'GrandTotal', 'GrandTotal', '<BODY><LABEL X="60" Y="%LineY3%">%TotalStorageTitle% %TotalStorage% %TotalHandlingTitle% %TotalHandling% %TotalTransportTitle% %TotalTransport%</LABEL><LABEL X="100" Y="%LineY5%">%NettAmount% + GST %TotalGST% = %TotalAmount%</LABEL></BODY>', 20, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'GrandTotalAdjust', 'GrandTotalAdjust', '<BODY><LABEL X="60" Y="%LineY3%">%TotalStorageTitle% %TotalStorage% %TotalHandlingTitle% %TotalHandling% %TotalTransportTitle% %TotalTransport%</LABEL><LABEL X="10" Y="%LineY5%">%InvoiceNo% %NettAmount% + GST %TotalGST% = %TotalAmount%</LABEL></BODY>', 20, 0, GETDATE()),
+    ('WMS_INVOICE_PRINT_FORMAT', 'DocumentFooter', 'DocumentFooter', '<FOOTER><LABEL X="10" Y="268">%InvNo% %InvMessage%</LABEL><LABEL X="10" Y="274">%CompBankName% %CompBSB% %CompBankAccount% %CompanyFax%</LABEL></FOOTER></REPORT>', 30, 0, GETDATE())
+GO
+-- The stock order (clsStockOrderPrint): entered, received and return-authority headers, product lines with their
+-- batch, grade, bin and put-away plan rows.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+    ('STOCK_ORDER_PRINT_FORMAT', 'DocumentHeader', 'DocumentHeader', '<REPORT><HEADER><LABEL X="150" Y="9">%OrderNo%</LABEL><LABEL X="10" Y="9">%Title% %Reprint% %OrderDate% %ETADate%</LABEL><LABEL X="10" Y="16">%Reference% %CustReference% %ReceiverName%</LABEL><LABEL X="10" Y="24">%PrincipalDetails%</LABEL></HEADER>', 45, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'DocumentHeaderReceived', 'DocumentHeaderReceived', '<REPORT><HEADER><LABEL X="150" Y="9">%OrderNo%</LABEL><LABEL X="10" Y="9">%Title% %Reprint% %ReceiptDate%</LABEL><LABEL X="10" Y="16">%Reference% %CustReference% %ReceiverName%</LABEL><LABEL X="10" Y="24">%PrincipalDetails%</LABEL></HEADER>', 45, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'DocumentHeaderRA', 'DocumentHeaderRA', '<REPORT><HEADER><LABEL X="150" Y="9">%OrderNo%</LABEL><LABEL X="10" Y="9">%Title% %Reprint% %OrderDate%</LABEL><LABEL X="10" Y="16">%Reference% %CustReference% %ReceiverName%</LABEL><LABEL X="10" Y="24">%PrincipalDetails% %PickupDetails%</LABEL></HEADER>', 45, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'LineDetail', 'LineDetail', '<BODY><LABEL X="10" Y="%LineY1%">%LineNo% %Product% %Description%</LABEL><LABEL X="140" Y="%LineY1%">%QtyOrd% %UOM%</LABEL></BODY>', 6, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'LineDetailReceived', 'LineDetailReceived', '<BODY><LABEL X="10" Y="%LineY1%">%LineNo% %Product% %Description%</LABEL><LABEL X="120" Y="%LineY1%">%QtyOrd% %QtyRec% %UOM% %Cubic%</LABEL></BODY>', 6, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'BatchDetail', 'BatchDetail', '<BODY><LABEL X="20" Y="%LineY1%">%Batch% %UseBy% %Grade%</LABEL><LABEL X="140" Y="%LineY1%">%BatchQty%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'GradeDetail', 'GradeDetail', '<BODY><LABEL X="20" Y="%LineY1%">%Grade%</LABEL><LABEL X="140" Y="%LineY1%">%BatchQty%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'BinDetail', 'BinDetail', '<BODY><LABEL X="20" Y="%LineY1%">%BinCode% %Grade%</LABEL><LABEL X="140" Y="%LineY1%">%BatchQty%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'BinDetailTraceable', 'BinDetailTraceable', '<BODY><LABEL X="20" Y="%LineY1%">%BinCode% %Batch% %UseBy% %Grade%</LABEL><LABEL X="140" Y="%LineY1%">%BatchQty%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'PrePlanLine', 'PrePlanLine', '<BODY><LABEL Y="%LineYPlus0%" X="20">%BinCode% %Grade% %Quantity%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('STOCK_ORDER_PRINT_FORMAT', 'DocumentFooter', 'DocumentFooter', '<FOOTER><LABEL X="10" Y="285">%UserName% %PrintedOn%</LABEL><LABEL X="180" Y="285">%PageNo%</LABEL></FOOTER></REPORT>', 15, 0, GETDATE())
+GO
+-- The stock movement (clsStockMovementPrint): the movement or transfer, and the pick slips of either; NumField2 of a
+-- header is the page height. A transfer's copy label (%CopyType%) is filled in only from a site's own list of copies
+-- (STOCK_MOVEMENT_TRANSFER_COPIES), so the plain headers leave it out.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'DocumentHeader-Transfer', 'DocumentHeader-Transfer', '<REPORT><HEADER><LABEL X="150" Y="9">%MovementNo%</LABEL><LABEL X="10" Y="9">%DocumentTitle% %Reprint% %DocumentNo% %MovementDate% %Reference%</LABEL><LABEL X="10" Y="16">%FromWHCode% %FromWHDesc% %ToWHCode% %ToWHDesc%</LABEL></HEADER>', 40, 297, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'LineDetail-Transfer', 'LineDetail-Transfer', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode% %ProductDesc%</LABEL><LABEL X="110" Y="%LineY1%">%TfrQty% %UOMCode% %SOHQty% %SerialBatch% %FromBinCode% %ToBinCode%</LABEL></BODY>', 6, 0, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'BatchBinDetail-Transfer', 'BatchBinDetail-Transfer', '<BODY><LABEL X="20" Y="%LineY1%">%SerialBatch% %UseByDate% %GradeCode% %FromBinCode% %ToBinCode%</LABEL><LABEL X="140" Y="%LineY1%">%BatchTfrQty%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'DocumentFooter-Transfer', 'DocumentFooter-Transfer', '<FOOTER><LABEL X="10" Y="285">%UserName% %PrintDate%</LABEL><LABEL X="180" Y="285">%PageNo%</LABEL></FOOTER></REPORT>', 15, 0, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'DocumentHeader-PickTransfer', 'DocumentHeader-PickTransfer', '<REPORT><HEADER><LABEL X="150" Y="9">%MovementNo%</LABEL><LABEL X="10" Y="9">%DocumentTitle% %Reprint% %DocumentNo% %MovementDate% %Reference%</LABEL><LABEL X="10" Y="16">%FromWHCode% %FromWHDesc% %ToWHCode% %ToWHDesc%</LABEL></HEADER>', 40, 297, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'LineDetail-PickTransfer', 'LineDetail-PickTransfer', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode% %ProductDesc%</LABEL><LABEL X="110" Y="%LineY1%">%TfrQty% %UOMCode% %SOHQty% %SerialBatch% %FromBinCode% %ToBinCode%</LABEL></BODY>', 6, 0, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'BatchBinDetail-PickTransfer', 'BatchBinDetail-PickTransfer', '<BODY><LABEL X="20" Y="%LineY1%">%SerialBatch% %UseByDate% %GradeCode% %FromBinCode% %ToBinCode%</LABEL><LABEL X="140" Y="%LineY1%">%BatchTfrQty%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'DocumentFooter-PickTransfer', 'DocumentFooter-PickTransfer', '<FOOTER><LABEL X="10" Y="285">%UserName% %PrintDate%</LABEL><LABEL X="180" Y="285">%PageNo%</LABEL></FOOTER></REPORT>', 15, 0, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'DocumentHeader-PickMovement', 'DocumentHeader-PickMovement', '<REPORT><HEADER><LABEL X="150" Y="9">%MovementNo%</LABEL><LABEL X="10" Y="9">%DocumentTitle% %Reprint% %DocumentNo% %MovementDate% %Reference%</LABEL><LABEL X="10" Y="16">%FromWHCode% %FromWHDesc% %ToWHCode% %ToWHDesc%</LABEL></HEADER>', 40, 297, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'LineDetail-PickMovement', 'LineDetail-PickMovement', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode% %ProductDesc%</LABEL><LABEL X="110" Y="%LineY1%">%TfrQty% %UOMCode% %SOHQty% %SerialBatch% %FromBinCode% %ToBinCode%</LABEL></BODY>', 6, 0, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'BatchBinDetail-PickMovement', 'BatchBinDetail-PickMovement', '<BODY><LABEL X="20" Y="%LineY1%">%SerialBatch% %UseByDate% %GradeCode% %FromBinCode% %ToBinCode%</LABEL><LABEL X="140" Y="%LineY1%">%BatchTfrQty%</LABEL></BODY>', 5, 0, GETDATE()),
+    ('STOCK_MOVEMENT_PRINT_FORMAT', 'DocumentFooter-PickMovement', 'DocumentFooter-PickMovement', '<FOOTER><LABEL X="10" Y="285">%UserName% %PrintDate%</LABEL><LABEL X="180" Y="285">%PageNo%</LABEL></FOOTER></REPORT>', 15, 0, GETDATE())
+GO
 
 -- ---- Print layouts: orders, POS and finance printouts ----
 

@@ -168,18 +168,15 @@ Public Class AreaPrintTests
             Assert.True(.ExecSQL("INSERT INTO [StockMovement] ([StockMovementNo], [StockMovementDate], [FromWarehouseID], [ToWarehouseID], [Reference]) VALUES ('SM0001', '2027-01-06', @WarehouseID, @WarehouseID, 'Tidy')", New Hashtable From {{"@WarehouseID", lIDs(0)}}))
             Dim lMovementID As Long = .Identity
             Assert.True(.ExecSQL("INSERT INTO [StockMovementLine] ([StockMovementID], [ProductID], [UOMID], [TransferQty], [SOHQuantity]) VALUES (@MovementID, @ProductID, @UOMID, 4, 10)", New Hashtable From {{"@MovementID", lMovementID}, {"@ProductID", lIDs(3)}, {"@UOMID", lIDs(4)}}))
-            For Each sSection As String() In {({"DocumentHeader-Transfer", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Movement %MovementNo% %Reference% from %FromWHCode%</LABEL>", "20"}),
-                                              ({"LineDetail-Transfer", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""190"" HEIGHT=""6"">Line %ProductCode% %TfrQty% %UOMCode%</LABEL>", "6"}),
-                                              ({"DocumentFooter-Transfer", "</REPORT>", "10"})}
-                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES ('STOCK_MOVEMENT_PRINT_FORMAT', @Code, @Code, @Layout, @Height, 297, GETDATE())",
-                                     New Hashtable From {{"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}}))
-            Next
-            Dim bShown As Boolean
-            Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsStockMovementPrint.PrintStockMovement(lMovementID, False, typConnection), bShown)
+            Dim sMarkup As String = Nothing
+            Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsStockMovementPrint.PrintStockMovement(lMovementID, False, typConnection), sMarkup)
 
-            Assert.True(bShown)
-            Assert.Contains("Movement SM0001 Tidy from WH4", sMarkup)
-            Assert.Matches("Line NUT 4(\.0+)? EACH", sMarkup)
+            ' The shipped layout: the movement's number at the top right, its reference and warehouses, and a row a line.
+            Assert.Contains(">SM0001<", sMarkup)
+            Assert.DoesNotContain("%", sMarkup)
+            Assert.Matches(" Tidy<.*>WH4 ", sMarkup)
+            Assert.Matches(">NUT Nut<.*>4(\.0+)? EACH ", sMarkup)
+            Assert.True(PrintedPage.HasInk(lstPages.Single(), 150, 9, 50, 5))
         End With
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

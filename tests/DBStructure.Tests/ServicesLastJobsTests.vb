@@ -201,13 +201,9 @@ Public Class ServicesLastJobsTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.StockOrder, "MAILMERGE_STOCK_ORDER", "Your order <<CUSTOMERREFERENCE>> has arrived", "SO_Receipt")
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "stores@acme.test")
         Dim lPrincipalID As Long = Add(typConnection, "INSERT INTO [WMS_Principal] ([CustomerID]) VALUES (@p0)", lDebtorID)
-        ' The order, saved as the program saves it, and its print format.
+        ' The order, saved as the program saves it (its print format is the one db/schema.sql ships).
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
         TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
-        For Each kvp In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Stock order %OrderNo%</LABEL></HEADER>"}),
-                         ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('STOCK_ORDER_PRINT_FORMAT', @p0, @p0, @p1, 10, GETDATE())", kvp(0), kvp(1))
-        Next
         Dim typOrder As New cls_StockOrder With {.WarehouseID = 2, .PrincipalID = lPrincipalID, .CustomerReference = "REF-77", .OrderDate = Today, .StockOrderLines = {}}
         Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
         Assert.True(New clsEmailLog.StockOrder(typConnection).EmailStockOrder(typOrder.ID))
@@ -222,6 +218,7 @@ Public Class ServicesLastJobsTests
         Assert.Equal({"SO_Receipt"}, lstAttachments.Select(Function(a) a.Name).ToArray)
         lstAttachments.ForEach(Sub(a) a.Dispose())
         Assert.StartsWith("%PDF", File.ReadAllText(sOutput & "SO_Receipt"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sOutput & "SO_Receipt").Single(), 150, 9, 50, 5))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub

@@ -213,17 +213,15 @@ Public Class WarehouseRoundSevenTests
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
-        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Receipt %OrderNo%</LABEL></HEADER>"}), ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('STOCK_ORDER_PRINT_FORMAT', @Code, @Code, @Section, 10, GETDATE())", New Hashtable From {{"@Code", sSection(0)}, {"@Section", sSection(1)}}))
-        Next
         Dim typOrder As New cls_StockOrder With {.WarehouseID = 2, .OrderDate = Today, .StockOrderLines = {}}
         Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
 
-        Dim bShown As Boolean
-        Dim sMarkup As String = AreaPrintTests.PreviewMarkup(typConnection, Sub() clsStockOrderPrint.PrintStockReceipt(typConnection, typOrder.ID), bShown)
+        Dim sMarkup As String = Nothing
+        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsStockOrderPrint.PrintStockReceipt(typConnection, typOrder.ID), sMarkup)
 
-        Assert.True(bShown)
-        Assert.Contains("Receipt SO0001", sMarkup)
+        Assert.Contains(">SO0001<", sMarkup)
+        Assert.DoesNotContain("%", sMarkup)
+        Assert.True(PrintedPage.HasInk(lstPages.Single(), 150, 9, 50, 5))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

@@ -135,12 +135,6 @@ Public Class WarehouseSetupTests
         typCompany.PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}
         Assert.True(clsCompanyInfo.SaveCompanyInfo(typCompany, typConnection))
         TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
-        Dim colSections As New Dictionary(Of String, String) From {
-            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Stock order %OrderNo%</LABEL></HEADER>"},
-            {"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}}
-        For Each kvp In colSections
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('STOCK_ORDER_PRINT_FORMAT', @Code, @Code, @Section, 10, GETDATE())", New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}}))
-        Next
         Dim typOrder As New cls_StockOrder With {.WarehouseID = 2, .OrderDate = Today, .StockOrderLines = {}}
         Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
@@ -149,7 +143,8 @@ Public Class WarehouseSetupTests
         Assert.True(clsStockOrderPrint.PrintStockOrderToPDF(typConnection, typOrder.ID, sFolder, "SO0001.pdf"), typConnection.chlHandler.GetMessageHistory() & Print_Preview.PrintPreview.ErrorException?.ToString)
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.True(File.Exists(sFolder & "SO0001.pdf"))
+        ' The shipped layout puts the order number at the page's top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "SO0001.pdf").Single(), 150, 9, 50, 5))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
