@@ -206,13 +206,14 @@ Public Class AreaPrintTests
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [Serial_Batch] = 'LOT7'"))
         Dim lBatchBinID As Long = CLng(Scalar(typConnection, "SELECT [ID] FROM [WMS_ProdWHBatchBin]"))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "prod_receiptlabels_alt", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %ProductDesc% batch %Batch% use by %UseByDate%</LABEL></REPORT>"}, typConnection))
-        Dim bShown As Boolean
-        Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsStockOrderReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection), bShown)
+        Dim sMarkup As String = Nothing
+        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsStockOrderReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection), sMarkup, 100, 50)
 
-        Assert.True(bShown)
-        Assert.Contains("NUT Nut batch LOT7 use by ....", sMarkup)
+        ' The shipped label: the product, and the batch where the layout puts it; no use-by date is held.
+        Assert.Contains(">NUT<", sMarkup)
+        Assert.Contains(">LOT7<", sMarkup)
+        Assert.Contains(">...", sMarkup)
+        Assert.True(PrintedPage.HasInk(lstPages.Single(), 5, 16, 30, 4, 100))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -16,19 +16,19 @@ Public Class BatchPrintTests
             Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [ActualQty], [SerialBatch], [CompletionDate]) VALUES (@CardID, @ProductID, 100, @Lot, '2027-01-06T10:00:00')",
                                     New Hashtable From {{"@CardID", lCardID}, {"@ProductID", lPaint}, {"@Lot", sLot}}))
         Next
-        ' The label layout and its data: one label a completion of the card.
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "BatchCardLabels", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %BatchNumber% %SerialBatch% %ActualQty%</LABEL></HEADER><FOOTER HEIGHT=""5""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT P.[Code] AS ProductCode, P.[LongDescription] AS ProductDesc, P.[Code] AS Barcode, BC.[BatchNumber], FML_BatchCardCompletion.[SerialBatch], FML_BatchCardCompletion.[UseByDate], FML_BatchCardCompletion.[MfgDate], FML_BatchCardCompletion.[ActualQty], P.[TraceabilityID] FROM [FML_BatchCardCompletion] INNER JOIN [FML_BatchCard] BC ON BC.[ID] = FML_BatchCardCompletion.[BatchCardID] INNER JOIN [Product] P ON P.[ID] = FML_BatchCardCompletion.[ProductID] WHERE FML_BatchCardCompletion.[BatchCardID] = %BatchCardID% %WhereCondition%<|END|>"}, typConnection))
-        Dim bPreviewShown As Boolean
-        Dim sMarkup As String = AreaPrintTests.PreviewMarkup(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardLabels(lCardID, typConnection, bSuppressErrors:=True), bPreviewShown)
+        Dim sMarkup As String = Nothing
+        Dim lstLabels As List(Of Drawing.Bitmap) = PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardLabels(lCardID, typConnection, bSuppressErrors:=True), sMarkup, 100, 50)
 
-        ' One label a completion, each with the card's number and the completion's lot.
+        ' One label a completion (the shipped layout), each with the card's number and the completion's lot.
         Dim sPages() As String = sMarkup.Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(2, sPages.Length)
-        Assert.Contains("PAINT B0001 L1", sPages(0))
-        Assert.Contains("PAINT B0001 L2", sPages(1))
-        Assert.True(bPreviewShown)
+        Assert.All(sPages, Sub(sPage) Assert.Contains(">B0001<", sPage))
+        Assert.DoesNotContain("%", sMarkup)
+        Assert.Contains(">PAINT White paint<", sPages(0))
+        Assert.Contains(">L1 100", sPages(0))
+        Assert.Contains(">L2 100", sPages(1))
+        Assert.Equal(2, lstLabels.Count)
+        Assert.All(lstLabels, Sub(bmpLabel) Assert.True(PrintedPage.HasInk(bmpLabel, 5, 4, 40, 4, 100)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -50,19 +50,18 @@ Public Class BatchPrintTests
         typCard.BatchProcLines = {}
         Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
         Dim lCardID As Long = typCard.ID
-        ' The sheet's layout and data, with the allergens column; the card has no completions yet.
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "BatchCardSheets", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ProductCode% %BatchNumber% %ActualQty% %UOMCode% [%Allergens%]</LABEL></HEADER><FOOTER HEIGHT=""5""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT P.[Code] AS ProductCode, P.[LongDescription] AS ProductDesc, P.[Code] AS Barcode, BC.[BatchNumber], '' AS UOMCode, FML_BatchCardCompletion.[SerialBatch], FML_BatchCardCompletion.[UseByDate], FML_BatchCardCompletion.[MfgDate], FML_BatchCardCompletion.[ActualQty], P.[TraceabilityID], '' AS Allergens FROM [FML_BatchCardCompletion] INNER JOIN [FML_BatchCard] BC ON BC.[ID] = FML_BatchCardCompletion.[BatchCardID] INNER JOIN [Product] P ON P.[ID] = FML_BatchCardCompletion.[ProductID] WHERE FML_BatchCardCompletion.[BatchCardID] = %BatchCardID% %WhereCondition%<|END|>"}, typConnection))
+        ' The card has no completions yet.
+        Dim sMarkup As String = Nothing
+        Dim lstSheets As List(Of Drawing.Bitmap) = PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardSheets(lCardID, typConnection, iNumLabels:=2, bSuppressErrors:=True), sMarkup)
 
-        Dim bPreviewShown As Boolean
-        Dim sMarkup As String = AreaPrintTests.PreviewMarkup(typConnection, Sub() clsBatchCardLabelPrint.PrintBatchCardSheets(lCardID, typConnection, iNumLabels:=2, bSuppressErrors:=True), bPreviewShown)
-
-        ' Two sheets, each with the card's product, number, planned quantity and unit; the product has no allergens.
+        ' Two sheets (the shipped layout), each with the card's number, product, planned quantity and unit; the product has no allergens.
         Dim sPages() As String = sMarkup.Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(2, sPages.Length)
-        Assert.All(sPages, Sub(sPage) Assert.Contains("PAINT B0001 200.00 L []", sPage))
-        Assert.True(bPreviewShown)
+        Assert.All(sPages, Sub(sPage) Assert.Contains(">B0001<", sPage))
+        Assert.All(sPages, Sub(sPage) Assert.Contains(">PAINT White paint<", sPage))
+        Assert.All(sPages, Sub(sPage) Assert.Contains(" 200.00 L<", sPage))
+        Assert.All(sPages, Sub(sPage) Assert.Contains("Y=""42""></LABEL>", sPage))
+        Assert.All(lstSheets, Sub(bmpSheet) Assert.True(PrintedPage.HasInk(bmpSheet, 10, 10, 60, 6)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

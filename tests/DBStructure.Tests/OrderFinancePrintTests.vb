@@ -292,12 +292,13 @@ Public Class OrderFinancePrintTests
         Dim lProductID As Long = typConnection.dbcConnector.Identity
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [Serial_Batch], [SOHQty]) VALUES (@ProductID, 1, 'L7', 24)", New Hashtable From {{"@ProductID", lProductID}}))
         Dim lBatchBinID As Long = typConnection.dbcConnector.Identity
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "prod_receiptlabels_alt", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""40"">" & Label("%ProductCode% %ProductDesc% %Batch% %Quantity%") & "</HEADER><FOOTER HEIGHT=""5""/></REPORT>"}, typConnection))
 
+        ' The label layout is the one db/schema.sql ships (shared with the stock order's receipt labels).
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsPOReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection))
 
-        Assert.Contains("PAINT White paint L7 24", sMarkup)
+        Assert.Contains(">PAINT<", sMarkup)
+        Assert.Contains(">White paint<", sMarkup)
+        Assert.Contains(">L7<", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

@@ -78,4 +78,30 @@ Public Class PrintLayoutsWarehouseManufacturingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AStockOrdersReceiptLabelsPreviewALabelAStorageUnitWithItsOrder()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        TestDatabase.AddAutoNumber(typConnection, "STOCK_ORDER", "StockOrder", "OrderNo", "SO")
+        Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
+        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 2}}
+        Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
+        Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
+        Dim dtsLabels As DataSet = clsStockOrderReceiptLabels.GetReceiptLabelCountData(typOrder.ID, 0, lReceiptedID, 1, 0, typConnection)
+        Dim sMarkup As String = Nothing
+        Dim bPrinted As Boolean
+
+        ' No printer named: the labels are previewed.
+        Dim lstLabels As List(Of Bitmap) = PreviewPages(typConnection, Sub() bPrinted = clsStockOrderReceiptLabels.Print(dtsLabels, 2, Today, "", typConnection), sMarkup, 100, 50)
+
+        Assert.True(bPrinted)
+        Assert.Contains(">SO0001-", sMarkup)
+        Assert.Contains(">NUT<", sMarkup)
+        Assert.DoesNotContain("%", sMarkup)
+        Assert.Equal(2, lstLabels.Count)
+        Assert.All(lstLabels, Sub(bmpLabel) Assert.True(PrintedPage.HasInk(bmpLabel, 22, 4, 35, 4, 100)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
