@@ -276,12 +276,12 @@ Public Class OrderFinancePrintTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [Serial_Batch], [SOHQty]) VALUES (@ProductID, 1, 'L7', 24)", New Hashtable From {{"@ProductID", lProductID}}))
         Dim lBatchBinID As Long = typConnection.dbcConnector.Identity
 
+        ' The label layout is the one db/schema.sql ships (shared with the stock order's receipt labels).
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsPOReceiptLabels.PrintLabelsForStock(lBatchBinID, typConnection))
 
         Assert.Contains(">PAINT<", sMarkup)
         Assert.Contains(">White paint<", sMarkup)
-        Assert.Contains(">Batch L7<", sMarkup)
-        Assert.Contains(">Qty 24.000<", sMarkup)
+        Assert.Contains(">L7<", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

@@ -77,7 +77,6 @@ Public Class SlipsOrdersManufacturingFinanceTests
     <Fact>
     Public Sub SalesTemplateGivesAnOrderWithItsCustomerStatusAndLines()
         Dim typConnection As clsConnectionVars = SalesQuoteTests.ConnectWithoutGeocoding()
-        TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_TEMPLATE", "SalesOrder_Template", "OrderNo", "ST")
         Dim lCartonID As Long = SalesQuoteTests.AddStockedProduct(typConnection)
         Dim typTemplate As cls_SalesOrder = SalesQuoteTests.NewOrder(lCartonID)
         typTemplate.SalesOrderLines = {typTemplate.SalesOrderLines(0), New cls_SalesOrderLine With {.LineNumber = "2", .ProductID = 31, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 2, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 5}}
@@ -226,8 +225,6 @@ Public Class SlipsOrdersManufacturingFinanceTests
     ''' maximum). Returns the paint formula with its lines; lPaint and lBase are the products.
     ''' </summary>
     Private Shared Function PaintOnBase(ByVal typConnection As clsConnectionVars, ByRef lPaint As Long, ByRef lBase As Long) As cls_FML_Formula
-        TestDatabase.AddAutoNumber(typConnection, "MASTER_BATCH", "FML_MasterBatch", "BatchNumber", "M")
-        TestDatabase.AddAutoNumber(typConnection, "BATCH_CARD", "FML_BatchCard", "BatchNumber", "B")
         lPaint = FormulaTests.SeedProduct(typConnection, "PAINT")
         lBase = FormulaTests.SeedProduct(typConnection, "BASE")
         Dim lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
