@@ -454,7 +454,7 @@ Public Class clsEmailDocumentTemplate
             sSQL = GetSQL_EmailTemplate(typConnection, sCondition)
             emailTemplate = Populate_EmailTemplate(typConnection.dbcConnector.GetDataSet(sSQL), typConnection)
 
-            If emailTemplate.ID < 0 Then
+            If emailTemplate.ID < 1 Then
                 Exit Function
             End If
 
@@ -720,7 +720,7 @@ Public Class clsEmailDocumentTemplate
             dtsEmailContentTemplate = typConnection.dbcConnector.GetDataSet(sSQL)
             emailTemplate = Populate_EmailTemplate(dtsEmailContentTemplate, typConnection)
 
-            If emailTemplate.ID < 0 Then
+            If emailTemplate.ID < 1 Then
                 Exit Function
             End If
 
