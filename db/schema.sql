@@ -14893,6 +14893,399 @@ GO
 -- ==== Numbering: the AUTO_NUMBER row of each number src/ draws ====
 
 -- ==== Code lists read by an enum value: transport, warehouse and manufacturing ====
+-- ASSET_TRANSACTION_TYPE (eAssetTransactionType): clsAsset by NumField1, clsAssetDepreciation by Code "4".
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('ASSET_TRANSACTION_TYPE', '1', 'Initial', 1),
+    ('ASSET_TRANSACTION_TYPE', '2', 'Update', 2), ('ASSET_TRANSACTION_TYPE', '3', 'Disposal', 3), ('ASSET_TRANSACTION_TYPE', '4', 'Depreciation', 4),
+    ('ASSET_TRANSACTION_TYPE', '5', 'Transfer', 5), ('ASSET_TRANSACTION_TYPE', '6', 'Reverse disposal', 6)
+GO
+-- BARCODE_SCAN_ACTION (eBarcodeScanAction): clsTMSPOP, clsTMSPOD and clsTMS_Manifest by Value and NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('BARCODE_SCAN_ACTION', 'ONTOMANIFEST', 'Onto manifest', 1, '1'),
+    ('BARCODE_SCAN_ACTION', 'INTODEPOT', 'Into depot', 3, '3'), ('BARCODE_SCAN_ACTION', 'AUDITSCAN', 'Audit scan', 4, '4'),
+    ('BARCODE_SCAN_ACTION', 'INBOUNDSCAN', 'Inbound scan', 5, '5'), ('BARCODE_SCAN_ACTION', 'DELIVERY', 'Delivery', 6, '6'),
+    ('BARCODE_SCAN_ACTION', 'REMOVE', 'Remove', 7, '7'), ('BARCODE_SCAN_ACTION', 'NOTDELIVERED', 'Not delivered', 8, '8'),
+    ('BARCODE_SCAN_ACTION', 'PICKEDUP', 'Picked up', 9, '9'), ('BARCODE_SCAN_ACTION', 'NOTPICKEDUP', 'Not picked up', 10, '10'),
+    ('BARCODE_SCAN_ACTION', 'ONBOARDFORDELIVERY', 'On board for delivery', 11, '11'),
+    ('BARCODE_SCAN_ACTION', 'CUSTDESPATCH', 'Customer despatch', 12, '12'), ('BARCODE_SCAN_ACTION', 'SPLIT_TRACKING', 'Split tracking', 13, '13')
+GO
+-- BATCH_PICK_JOB_STATUS (eBatchPickJobStatus): clsBatchPickJob by Value, clsBatchCardPartsUsed and clsBatchPickJobBatchBin by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('BATCH_PICK_JOB_STATUS', 'PICKGENERATED', 'Pick generated', 1, '1'),
+    ('BATCH_PICK_JOB_STATUS', 'ISSUED', 'Issued', 2, '2'), ('BATCH_PICK_JOB_STATUS', 'COMPLETED', 'Completed', 3, '3')
+GO
+-- CHASSIS_STATUS (eChassisStatus): clsMFGChassis and clsMFGJob by NumField1 and Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('CHASSIS_STATUS', 'CREDITNOTE', 'Credit note', 1, '1'),
+    ('CHASSIS_STATUS', 'INVOICE', 'Invoice', 2, '2'), ('CHASSIS_STATUS', 'INSTOCK', 'In stock', 3, '3'),
+    ('CHASSIS_STATUS', 'CONSIGNMENT', 'Consignment', 4, '4'), ('CHASSIS_STATUS', 'ONORDER', 'On order', 5, '5'),
+    ('CHASSIS_STATUS', 'PRODUCTION', 'Production', 6, '6'), ('CHASSIS_STATUS', 'REPAIR', 'Repair', 7, '7'),
+    ('CHASSIS_STATUS', 'SCRAPPED', 'Scrapped', 8, '8'), ('CHASSIS_STATUS', 'RETURNED', 'Returned', 9, '9'),
+    ('CHASSIS_STATUS', 'VOID', 'Void', 10, '10')
+GO
+-- CONSIGNMENT_CREDIT_STATUS (e_ConsignCreditStatus): clsConsignCreditStatusVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CONSIGNMENT_CREDIT_STATUS', 'ENTERED', 'Entered', 1),
+    ('CONSIGNMENT_CREDIT_STATUS', 'PRICED', 'Priced', 2), ('CONSIGNMENT_CREDIT_STATUS', 'READYTOINVOICE', 'Ready to invoice', 3),
+    ('CONSIGNMENT_CREDIT_STATUS', 'PREINVOICE', 'Pre invoice', 4), ('CONSIGNMENT_CREDIT_STATUS', 'INVOICED', 'Invoiced', 5),
+    ('CONSIGNMENT_CREDIT_STATUS', 'CANCELLED', 'Cancelled', 6)
+GO
+-- CONSIGNMENT_NUMBER_STATUS (eConsignmentNumberStatus): clsConsignmentNumberStatus by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CONSIGNMENT_NUMBER_STATUS', 'AVAILABLE', 'Available', 1),
+    ('CONSIGNMENT_NUMBER_STATUS', 'USED', 'Used', 2), ('CONSIGNMENT_NUMBER_STATUS', 'CANCELLED', 'Cancelled', 3)
+GO
+-- CONSIGN_FIN_STATUS (eConsignFinStatus): clsConsignmentFinancialStatusVar and the consignment classes by NumField1 and Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('CONSIGN_FIN_STATUS', 'CANCELLED', 'Cancelled', -1, '-1'),
+    ('CONSIGN_FIN_STATUS', 'ENTERED', 'Entered', 0, '0'), ('CONSIGN_FIN_STATUS', 'PRICED', 'Priced', 1, '1'),
+    ('CONSIGN_FIN_STATUS', 'QUOTED', 'Quoted', 2, '2'), ('CONSIGN_FIN_STATUS', 'READY', 'Ready', 3, '3'),
+    ('CONSIGN_FIN_STATUS', 'PREINVOICE', 'Pre invoice', 4, '4'), ('CONSIGN_FIN_STATUS', 'INVOICED', 'Invoiced', 5, '5'),
+    ('CONSIGN_FIN_STATUS', 'COMPLETED', 'Completed', 6, '6'), ('CONSIGN_FIN_STATUS', 'CREDITTED', 'Credited', 7, '7'),
+    ('CONSIGN_FIN_STATUS', 'FINAL_RATED', 'Final rated', 8, '8'), ('CONSIGN_FIN_STATUS', 'STATEMENTED', 'Statemented', 9, '9')
+GO
+-- CONSIGN_OPER_STATUS (eConsignOperStatus): clsConsignmentStatusVar and the consignment classes by NumField1 and Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('CONSIGN_OPER_STATUS', 'PENDING', 'Pending', -3, '-3'),
+    ('CONSIGN_OPER_STATUS', 'EXCEPTION', 'Exception', -2, '-2'), ('CONSIGN_OPER_STATUS', 'CANCELLED', 'Cancelled', -1, '-1'),
+    ('CONSIGN_OPER_STATUS', 'ENTERED', 'Entered', 0, '0'), ('CONSIGN_OPER_STATUS', 'SCHEDULED', 'Scheduled', 1, '1'),
+    ('CONSIGN_OPER_STATUS', 'CONFIRMED', 'Confirmed', 2, '2'), ('CONSIGN_OPER_STATUS', 'MANIFESTED', 'Manifested', 3, '3'),
+    ('CONSIGN_OPER_STATUS', 'ARRIVED', 'Arrived', 4, '4'), ('CONSIGN_OPER_STATUS', 'DELIVERED', 'Delivered', 5, '5'),
+    ('CONSIGN_OPER_STATUS', 'POD', 'POD', 6, '6'), ('CONSIGN_OPER_STATUS', 'NOPOD', 'No POD', 7, '7'),
+    ('CONSIGN_OPER_STATUS', 'ACCOUNTINGONLY', 'Accounting only', 8, '8'), ('CONSIGN_OPER_STATUS', 'STUCKUP', 'Stuck up', 9, '9'),
+    ('CONSIGN_OPER_STATUS', 'ONHOLD', 'On hold', 10, '10'), ('CONSIGN_OPER_STATUS', 'CONTAINERSREQUIRED', 'Containers required', 11, '11'),
+    ('CONSIGN_OPER_STATUS', 'CONTAINERSSUPPLIED', 'Containers supplied', 12, '12'),
+    ('CONSIGN_OPER_STATUS', 'CONTAINERRETURNREQUIRED', 'Container return required', 13, '13'),
+    ('CONSIGN_OPER_STATUS', 'RUNSHEET', 'Runsheet', 20, '20'), ('CONSIGN_OPER_STATUS', 'WEBDRAFT', 'Web draft', 30, '30'),
+    ('CONSIGN_OPER_STATUS', 'INTRANSITFULL', 'In transit full', 14, '14'),
+    ('CONSIGN_OPER_STATUS', 'INTRANSITPARTIAL', 'In transit partial', 15, '15'), ('CONSIGN_OPER_STATUS', 'INVOICED', 'Invoiced', 16, '16'),
+    ('CONSIGN_OPER_STATUS', 'DOCCREATED', 'Doc created', 17, '17'), ('CONSIGN_OPER_STATUS', 'PICKED', 'Picked', 18, '18'),
+    ('CONSIGN_OPER_STATUS', 'DESPATCHED', 'Despatched', 19, '19'), ('CONSIGN_OPER_STATUS', 'INTRANSIT', 'In transit', 21, '21'),
+    ('CONSIGN_OPER_STATUS', 'CREATED', 'Created', 22, '22'), ('CONSIGN_OPER_STATUS', 'REQUIRED', 'Required', 23, '23'),
+    ('CONSIGN_OPER_STATUS', 'COMPLETED', 'Completed', 24, '24'), ('CONSIGN_OPER_STATUS', 'NONESET', 'None set', 25, '25'),
+    ('CONSIGN_OPER_STATUS', 'INCUSTOMERSTORE', 'In customer store', 26, '26'), ('CONSIGN_OPER_STATUS', 'NONDELIV', 'Not delivered', 27, '27')
+GO
+-- COST_UPDATE_METHOD (eCostUpdateMethod): clsCostUpdateMethodVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('COST_UPDATE_METHOD', 'AVERAGE', 'Average', 1),
+    ('COST_UPDATE_METHOD', 'STANDARD', 'Standard', 2), ('COST_UPDATE_METHOD', 'LASTCOST', 'Last cost', 3)
+GO
+-- CUSTOMER_ORDER_FINANCIAL_STATUS (eCustOrdFinancialStatus): clsWMS_Variables, clsWMSConsolCharge and clsCustomerOrder by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'ENTERED', 'Entered', 1),
+    ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'PRICED', 'Priced', 2), ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'READYTOINVOICE', 'Ready to invoice', 3),
+    ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'PREINVOICE', 'Pre invoice', 4), ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'INVOICED', 'Invoiced', 5),
+    ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'CANCELLED', 'Cancelled', 6), ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'PROCESSED', 'Processed', 7),
+    ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'NONINVOICEABLE', 'Non invoiceable', 8),
+    ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'CANCELLED_NOT_PAID', 'Cancelled not paid', 9),
+    ('CUSTOMER_ORDER_FINANCIAL_STATUS', 'INTRANSIT', 'In transit', 10)
+GO
+-- CUSTOMER_ORDER_PHYSICAL_STATUS (eCustOrdPhysicalStatus): clsStockOrder, clsStocktake, clsWMSConsolCharge and the order classes by NumField1 and Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'ENTERED', 'Entered', 1, '1'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'CONFIRMED', 'Confirmed', 2, '2'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'PICKJOBGENERATED', 'Pick job generated', 3, '3'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'PARTPICKED', 'Part picked', 4, '4'), ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'PICKED', 'Picked', 5, '5'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'DESPATCHED', 'Despatched', 6, '6'), ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'DELIVERED', 'Delivered', 7, '7'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'CANCELLED', 'Cancelled', 8, '8'), ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'INTRANSIT', 'In transit', 9, '9'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'EXCEPTION', 'Exception', 10, '10'), ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'MERGED', 'Merged', 11, '11'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'DELETED', 'Deleted', 12, '12'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'OPENPICKTICKETS', 'Open pick tickets', 13, '13'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'AWAITING_PICKING', 'Awaiting picking', 14, '14'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'UNALLOCATED', 'Unallocated', 15, '15'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'ALLOCATED', 'Allocated', 16, '16'), ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'COMPLETE', 'Complete', 17, '17'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'DESPATCHNOTECREATED', 'Despatch note created', 18, '18'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'FUNDINGCONFIRMED', 'Funding confirmed', 19, '19'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'BULKPICKCOMPLETE', 'Bulk pick complete', 20, '20'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'BULKPICKASSIGNEDCOMPLETE', 'Bulk pick assigned complete', 21, '21'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'ONHOLD', 'On hold', 22, '22'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'FAILEDCOURIERPICKUP', 'Failed courier pickup', 23, '23'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'PARTALLOCATED', 'Part allocated', 24, '24'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'COMPOSING', 'Composing', 25, '25'), ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'CHECKING', 'Checking', 26, '26'),
+    ('CUSTOMER_ORDER_PHYSICAL_STATUS', 'READYFORDESPATCH', 'Ready for despatch', 27, '27')
+GO
+-- DATA_TYPE (enumDataType): clsGS1Barcode by Value, clsImport by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('DATA_TYPE', 'STRING', 'String', 1, '1'),
+    ('DATA_TYPE', 'DATE', 'Date', 2, '2'), ('DATA_TYPE', 'NUMBER', 'Number', 3, '3')
+GO
+-- DEF_DISPLAY_IN_TREE (Products): clsBOM and clsFormula by NumField1 (clsParamVar.Products).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('DEF_DISPLAY_IN_TREE', 'CODE', 'Code', 0),
+    ('DEF_DISPLAY_IN_TREE', 'DESCRIPTION', 'Description', 1), ('DEF_DISPLAY_IN_TREE', 'CODEANDDESCRIPTION', 'Code and description', 2)
+GO
+-- DOCUMENT_REF_TYPE (eDocumentReferenceType): clsTMSInvoicePrint_Detail and the ledger classes by NumField1, clsTMSInvoicePrint by Code "1".
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('DOCUMENT_REF_TYPE', '1', 'Debtor invoice', 1),
+    ('DOCUMENT_REF_TYPE', '2', 'Journal', 2), ('DOCUMENT_REF_TYPE', '3', 'Debtor receipt', 3), ('DOCUMENT_REF_TYPE', '4', 'Credit', 4),
+    ('DOCUMENT_REF_TYPE', '5', 'Un allocated cash', 5), ('DOCUMENT_REF_TYPE', '6', 'Un allocated discount', 6),
+    ('DOCUMENT_REF_TYPE', '7', 'Creditor payment', 7), ('DOCUMENT_REF_TYPE', '8', 'Creditor invoice', 8),
+    ('DOCUMENT_REF_TYPE', '9', 'Un allocated payment', 9), ('DOCUMENT_REF_TYPE', '10', 'Creditor adjustment note', 10),
+    ('DOCUMENT_REF_TYPE', '11', 'Creditor journal', 11), ('DOCUMENT_REF_TYPE', '12', 'Debtor journal', 12),
+    ('DOCUMENT_REF_TYPE', '13', 'Debtor initial loading', 13), ('DOCUMENT_REF_TYPE', '14', 'Creditor initial loading', 14),
+    ('DOCUMENT_REF_TYPE', '15', 'Reconciliation extra', 15), ('DOCUMENT_REF_TYPE', '16', 'Prompt payment', 16),
+    ('DOCUMENT_REF_TYPE', '17', 'Asset depreciation', 17), ('DOCUMENT_REF_TYPE', '18', 'Manual entry', 18),
+    ('DOCUMENT_REF_TYPE', '19', 'Creditor payment auto EFT', 19), ('DOCUMENT_REF_TYPE', '20', 'Debtor unallocated adjustment', 20),
+    ('DOCUMENT_REF_TYPE', '21', 'Creditor unallocated adjustment', 21), ('DOCUMENT_REF_TYPE', '22', 'Sales order', 22),
+    ('DOCUMENT_REF_TYPE', '23', 'Sales order transfer', 23), ('DOCUMENT_REF_TYPE', '24', 'Purchase order received', 24),
+    ('DOCUMENT_REF_TYPE', '25', 'Purchase order transfer', 25), ('DOCUMENT_REF_TYPE', '26', 'Stock adjustment', 26),
+    ('DOCUMENT_REF_TYPE', '27', 'Stocktake', 27), ('DOCUMENT_REF_TYPE', '28', 'Stock movement', 28),
+    ('DOCUMENT_REF_TYPE', '29', 'Stock revaluation', 29), ('DOCUMENT_REF_TYPE', '30', 'Purchase order invoiced', 30),
+    ('DOCUMENT_REF_TYPE', '31', 'Bank deposit', 31)
+GO
+-- DWZ_INPUT_DATASOURCE_TYPE (enumDWZInputDataSourceType): clsDWZ_Form by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('DWZ_INPUT_DATASOURCE_TYPE', 'SQLVIEW', 'SQL view', 1),
+    ('DWZ_INPUT_DATASOURCE_TYPE', 'SQLSTOREDPROCEDURE', 'SQL stored procedure', 2),
+    ('DWZ_INPUT_DATASOURCE_TYPE', 'DEVEXPRESSQUERYBUILDER', 'Dev express query builder', 3),
+    ('DWZ_INPUT_DATASOURCE_TYPE', 'DWZBUILDER', 'DWZ builder', 10), ('DWZ_INPUT_DATASOURCE_TYPE', 'DWZREPORT', 'DWZ report', 11)
+GO
+-- EXPORT_MAILING_TYPE (EnumEmailAndExportType): clsEmailAndExportTypeVar, clsCNPreDelivery and clsPreDeliveryConfirmation by NumField1 (each type's settings stay the site's).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', 1),
+    ('EXPORT_MAILING_TYPE', 'CREDITNOTES', 'Credit notes', 2), ('EXPORT_MAILING_TYPE', 'DEBTORSTATEMENT', 'Debtor statement', 3),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_FORDEPOT', 'Consignment for depot', 4),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_FORWEBUSER', 'Consignment for web user', 5), ('EXPORT_MAILING_TYPE', 'SERVICEINVOICE', 'Service invoice', 6),
+    ('EXPORT_MAILING_TYPE', 'PURCHASEORDER', 'Purchase order', 7), ('EXPORT_MAILING_TYPE', 'PURCHASEFORECAST', 'Purchase forecast', 8),
+    ('EXPORT_MAILING_TYPE', 'PURCHASECREDIT', 'Purchase credit', 9), ('EXPORT_MAILING_TYPE', 'REMITTANCE', 'Remittance', 10),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_FORWEBUSER_CONNOTECHANGED', 'Consignment for web user connote changed', 11),
+    ('EXPORT_MAILING_TYPE', 'PALLETLOAD', 'Pallet load', 12), ('EXPORT_MAILING_TYPE', 'CRM_NOTES', 'CRM notes', 13),
+    ('EXPORT_MAILING_TYPE', 'CREDITORINVOICE', 'Creditor invoice', 14), ('EXPORT_MAILING_TYPE', 'SUBCONTRACTORPAYMENT', 'Subcontractor payment', 15),
+    ('EXPORT_MAILING_TYPE', 'CUSTOMERORDER', 'Customer order', 16), ('EXPORT_MAILING_TYPE', 'SUPPORTNOTE_NEWENTRY', 'Support note new entry', 17),
+    ('EXPORT_MAILING_TYPE', 'SUPPORTNOTE_OVERDUE', 'Support note overdue', 18),
+    ('EXPORT_MAILING_TYPE', 'SUPPORTNOTE_CLOSED', 'Support note closed', 19),
+    ('EXPORT_MAILING_TYPE', 'CUSTOMERORDERCANCELLED', 'Customer order cancelled', 20),
+    ('EXPORT_MAILING_TYPE', 'SERVICECREDITNOTE', 'Service credit note', 21), ('EXPORT_MAILING_TYPE', 'DATAWIZARDREPORT', 'Data wizard report', 22),
+    ('EXPORT_MAILING_TYPE', 'DATAWIZARDFORM', 'Data wizard form', 23),
+    ('EXPORT_MAILING_TYPE', 'PREDELIVERYCONFIRMATION', 'Pre delivery confirmation', 24),
+    ('EXPORT_MAILING_TYPE', 'CUSTOMERORDERIMPORTEXCEPTIONS', 'Customer order import exceptions', 25),
+    ('EXPORT_MAILING_TYPE', 'SALESORDERQUOTE', 'Sales order quote', 26),
+    ('EXPORT_MAILING_TYPE', 'PROFORMAINVOICE_SALESQUOTE', 'Pro forma invoice sales quote', 27),
+    ('EXPORT_MAILING_TYPE', 'PROFORMAINVOICE_SALESORDER', 'Pro forma invoice sales order', 28),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_POD', 'Consignment POD', 29),
+    ('EXPORT_MAILING_TYPE', 'REJECTEDCUSTOMERORDER', 'Rejected customer order', 30),
+    ('EXPORT_MAILING_TYPE', 'PICKUPNOTIFICATION', 'Pickup notification', 31), ('EXPORT_MAILING_TYPE', 'STOCKORDER', 'Stock order', 32),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_FORDEBTOR', 'Consignment for debtor', 33),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNPREDELIVERY', 'Consign pre delivery', 34),
+    ('EXPORT_MAILING_TYPE', 'MANIFESTNONSCANNEDCONSIGNMENTALERT', 'Manifest non scanned consignment alert', 35),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_AUDITLOG', 'Consignment audit log', 36),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_INTRANSIT_ALERT', 'Consignment in transit alert', 37),
+    ('EXPORT_MAILING_TYPE', 'DOCUMENT_TEMPLATE', 'Document template', 38),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_PICKUP_INTRANSIT_ALERT', 'Consignment pickup in transit alert', 39),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNINVOICECUSTSUMMARY', 'Consign invoice cust summary', 40),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_CREATED_ALERT', 'Consignment created alert', 41),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_PICKUPSDELIVERIESSTARTED_ALERT', 'Consignment pickups deliveries started alert', 42),
+    ('EXPORT_MAILING_TYPE', 'CONSIGNMENT_NEXTJOB_ALERT', 'Consignment next job alert', 43),
+    ('EXPORT_MAILING_TYPE', 'CREDITORPAYMENTHOLD', 'Creditor payment hold', 9020)
+GO
+-- FATIGUE_REASON (eFatigueReason): clsFatigueReasonVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('FATIGUE_REASON', 'OVERMAXWORKHOURS', 'Over max work hours', 1),
+    ('FATIGUE_REASON', 'FIRSTRESTTOOLATE', 'First rest too late', 2), ('FATIGUE_REASON', 'LESSTHANMINREST', 'Less than min rest', 3),
+    ('FATIGUE_REASON', 'NOTENOUGHRESTBLOCKS', 'Not enough rest blocks', 4), ('FATIGUE_REASON', 'OVERMAXLONGHOURS', 'Over max long hours', 5),
+    ('FATIGUE_REASON', 'NOTCONSECUTIVE', 'Not consecutive', 6)
+GO
+-- FATIGUE_SCHEME (eFatigueScheme): clsFatigueProcessor by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('FATIGUE_SCHEME', 'STD', 'STD', 1), ('FATIGUE_SCHEME', 'BFM', 'BFM', 2)
+GO
+-- ICS_FIELD (eICSField): clsBatchCardLabelPrint and clsStockOrderReceiptLabels by NumField1, clsGS1Barcode by Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('ICS_FIELD', 'PRODUCTCODE', 'Product code', 1, '1'),
+    ('ICS_FIELD', 'SERIALBATCH', 'Serial batch', 2, '2'), ('ICS_FIELD', 'USEBYDATE', 'Use by date', 3, '3'),
+    ('ICS_FIELD', 'PALLETBARCODE', 'Pallet barcode', 4, '4'), ('ICS_FIELD', 'PRODUCTBARCODE', 'Product barcode', 5, '5'),
+    ('ICS_FIELD', 'QTY', 'Qty', 6, '6'), ('ICS_FIELD', 'MFGDATE', 'Mfg date', 7, '7')
+GO
+-- ICS_FORMS_TYPE (enumICSFormsType): clsDWZ_Common and clsICSForms by NumField1, the audit log mail by Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('ICS_FORMS_TYPE', 'CUSTOMISEDBYCLIENT', 'Customised by client', 1, '1'),
+    ('ICS_FORMS_TYPE', 'EXPORT', 'Export', 2, '2'), ('ICS_FORMS_TYPE', 'ICSDEFAULT', 'ICS default', 10, '10'),
+    ('ICS_FORMS_TYPE', 'ICSCLIENTSPECIFIC', 'ICS client specific', 11, '11')
+GO
+-- INTERVAL (EnumIntervalType): clsIntervalVar, clsProduct, clsStockSnapshot and clsMFGJobProcess by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INTERVAL', 'DAY', 'Day', 1), ('INTERVAL', 'WEEK', 'Week', 2),
+    ('INTERVAL', 'MONTH', 'Month', 3), ('INTERVAL', 'YEAR', 'Year', 4)
+GO
+-- INVOICE_RECORD_TYPE (eInvoiceRecordType): clsWMS_Variables, clsWELNEVIKRegister and the invoice classes by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INVOICE_RECORD_TYPE', 'INVOICE', 'Invoice', 1),
+    ('INVOICE_RECORD_TYPE', 'CREDITNOTES', 'Credit notes', 2), ('INVOICE_RECORD_TYPE', 'QUOTE', 'Quote', 3),
+    ('INVOICE_RECORD_TYPE', 'SERVICEINVOICE', 'Service invoice', 4), ('INVOICE_RECORD_TYPE', 'SERVICECREDITNOTE', 'Service credit note', 5),
+    ('INVOICE_RECORD_TYPE', 'WMS_INVENTORY', 'WMS inventory', 6), ('INVOICE_RECORD_TYPE', 'WMS_CHARGES', 'WMS charges', 7)
+GO
+-- MANIFEST_STATUS (e_ManifestStatus): clsAutoManifest, clsGPSConsignment, clsTripPlan and clsTMS_Manifest by NumField1 and Value, clsSalesOrder by Code.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('MANIFEST_STATUS', '-1', 'Cancelled', -1, '-1'),
+    ('MANIFEST_STATUS', '0', 'Proposed', 0, '0'), ('MANIFEST_STATUS', '1', 'In transit', 1, '1'), ('MANIFEST_STATUS', '2', 'Arrived', 2, '2'),
+    ('MANIFEST_STATUS', '3', 'Completed', 3, '3'), ('MANIFEST_STATUS', '4', 'Runsheet', 4, '4'), ('MANIFEST_STATUS', '5', 'Confirmed', 5, '5'),
+    ('MANIFEST_STATUS', '6', 'Unloaded', 6, '6'), ('MANIFEST_STATUS', '7', 'Closed', 7, '7'), ('MANIFEST_STATUS', '8', 'For review', 8, '8')
+GO
+-- MFG_JOB_STATUS (MFG_JOB_STATUS): clsMFGJobProcess, clsMFG_CostUpdate and clsMFGJob by NumField1 and Value (ICS_Enums.MFG_JOB_STATUS).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('MFG_JOB_STATUS', 'CANCELLED', 'Cancelled', -1, '-1'),
+    ('MFG_JOB_STATUS', 'ISSUED', 'Issued', 1, '1'), ('MFG_JOB_STATUS', 'ON_JOB', 'On job', 2, '2'),
+    ('MFG_JOB_STATUS', 'SCHEDULED', 'Scheduled', 3, '3'), ('MFG_JOB_STATUS', 'PART_ALLOCATED', 'Part allocated', 4, '4'),
+    ('MFG_JOB_STATUS', 'STARTED', 'Started', 5, '5'), ('MFG_JOB_STATUS', 'CLOSED', 'Closed', 6, '6'),
+    ('MFG_JOB_STATUS', 'FORECAST', 'Forecast', 7, '7'), ('MFG_JOB_STATUS', 'PARTIALCOMPLETION', 'Partial completion', 8, '8'),
+    ('MFG_JOB_STATUS', 'UPDATED', 'Updated', 9, '9')
+GO
+-- ODOMETER_READ_TYPE (eOdomReadingType): clsOdometer, clsOdometerReading, clsFleet and clsFuelTransaction by NumField1; 4 is the manifest reading clsOdometerReading looks up.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('ODOMETER_READ_TYPE', 'OTHER', 'Other', 3),
+    ('ODOMETER_READ_TYPE', 'ODOMETERINSTALL', 'Odometer install', 11), ('ODOMETER_READ_TYPE', 'ODOMETERRETIRE', 'Odometer retire', 12),
+    ('ODOMETER_READ_TYPE', 'MANIFEST', 'Manifest', 4)
+GO
+-- OFFSITE_TYPE (eOffsiteType): clsConsignmentLine by Value, clsCNItemLine's SQL by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('OFFSITE_TYPE', 'FREIGHTEXIT', 'Freight exit', 1, '1')
+GO
+-- PALLET_LOAD_STATUS (no enum): clsPalletLoad by NumField1 (1 open, 2 despatched; no enum).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PALLET_LOAD_STATUS', 'OPEN', 'Open', 1),
+    ('PALLET_LOAD_STATUS', 'DESPATCHED', 'Despatched', 2)
+GO
+-- PALLET_TRACK_REFERENCE_TYPE (ePalletTrackingReferenceType): clsPalletTracking by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PALLET_TRACK_REFERENCE_TYPE', 'PURCHASEORDER', 'Purchase order', 1),
+    ('PALLET_TRACK_REFERENCE_TYPE', 'SALESORDER', 'Sales order', 2)
+GO
+-- PREDELIVERY_CONFIRM_RESULT (enumResult): clsPreDeliveryConfirmation and clsCNPreDelivery(Line) by NumField1 (clsPreDeliveryConfirmation.enumResult).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PREDELIVERY_CONFIRM_RESULT', 'UNKNOWN', 'Unknown', 0),
+    ('PREDELIVERY_CONFIRM_RESULT', 'DATECONFIRMED', 'Date confirmed', 1),
+    ('PREDELIVERY_CONFIRM_RESULT', 'EXPECTINGRETURNCALL', 'Expecting return call', 2),
+    ('PREDELIVERY_CONFIRM_RESULT', 'MESSAGELEFT', 'Message left', 3), ('PREDELIVERY_CONFIRM_RESULT', 'CALLAGAINTODAY', 'Call again today', 4),
+    ('PREDELIVERY_CONFIRM_RESULT', 'CALLAGAINTOMORROW', 'Call again tomorrow', 5),
+    ('PREDELIVERY_CONFIRM_RESULT', 'CALLAGAINNEXTWEEK', 'Call again next week', 6),
+    ('PREDELIVERY_CONFIRM_RESULT', 'DONOTDELIVER', 'Do not deliver', 9),
+    ('PREDELIVERY_CONFIRM_RESULT', 'DETAILSSENTBYEMAIL', 'Details sent by email', 10),
+    ('PREDELIVERY_CONFIRM_RESULT', 'DETAILSSENTBYSMS', 'Details sent by SMS', 11), ('PREDELIVERY_CONFIRM_RESULT', 'UNREACHABLE', 'Unreachable', 99)
+GO
+-- RECORD_LOCK_TYPE (eRecordLockType): clsRecordLock and each locking class by NumField1, clsPurchaseOrder and clsConsolidatedConsignmentFunction by Code; the numbers the files name without a member follow.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', '1', 'Consignment', 1),
+    ('RECORD_LOCK_TYPE', '7', 'Manifest', 7), ('RECORD_LOCK_TYPE', '33', 'Customer order', 33), ('RECORD_LOCK_TYPE', '40', 'Creditor invoice', 40),
+    ('RECORD_LOCK_TYPE', '87', 'Purchase order', 87), ('RECORD_LOCK_TYPE', '91', 'Sales order', 91),
+    ('RECORD_LOCK_TYPE', '94', 'Manufacturing job', 94), ('RECORD_LOCK_TYPE', '95', 'Work centre edit', 95),
+    ('RECORD_LOCK_TYPE', '105', 'FML batch card', 105), ('RECORD_LOCK_TYPE', '155', 'FML master batch', 155),
+    ('RECORD_LOCK_TYPE', '177', 'Work centre busy scheduling', 177), ('RECORD_LOCK_TYPE', '189', 'Lock type time card', 189),
+    ('RECORD_LOCK_TYPE', '199', 'Movement order', 199), ('RECORD_LOCK_TYPE', '231', 'Data wizard report', 231),
+    ('RECORD_LOCK_TYPE', '232', 'Bulk pick slip creation', 232), ('RECORD_LOCK_TYPE', '233', 'Fleet', 233),
+    ('RECORD_LOCK_TYPE', '235', 'Batch pick job', 235), ('RECORD_LOCK_TYPE', '236', 'Creditor', 236),
+    ('RECORD_LOCK_TYPE', '241', 'Re allocate reserved stock', 241), ('RECORD_LOCK_TYPE', '243', 'CRM', 243),
+    ('RECORD_LOCK_TYPE', '31', 'Debtor journal', 31), ('RECORD_LOCK_TYPE', '38', 'Invoice', 38), ('RECORD_LOCK_TYPE', '39', 'Credit note', 39),
+    ('RECORD_LOCK_TYPE', '41', 'Creditor adjustment note', 41), ('RECORD_LOCK_TYPE', '59', 'Stock order', 59),
+    ('RECORD_LOCK_TYPE', '71', 'Debtor initial load', 71), ('RECORD_LOCK_TYPE', '109', 'Prompt payment', 109),
+    ('RECORD_LOCK_TYPE', '142', 'Put away', 142), ('RECORD_LOCK_TYPE', '153', 'Work centre day', 153),
+    ('RECORD_LOCK_TYPE', '161', 'Creditor service invoice', 161), ('RECORD_LOCK_TYPE', '164', 'Stocktake', 164),
+    ('RECORD_LOCK_TYPE', '169', 'Bank reconciliation', 169), ('RECORD_LOCK_TYPE', '174', 'Purchase credit', 174),
+    ('RECORD_LOCK_TYPE', '185', 'Pallet load', 185), ('RECORD_LOCK_TYPE', '202', 'WMS consol charge', 202),
+    ('RECORD_LOCK_TYPE', '215', 'Creditor service adjustment note', 215)
+GO
+-- REPAIRS_ITEM_STATUS (no enum): clsTMS_ItemForAttention by NumField1 (0 entered, 1 completed; no enum).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('REPAIRS_ITEM_STATUS', 'ENTERED', 'Entered', 0),
+    ('REPAIRS_ITEM_STATUS', 'COMPLETED', 'Completed', 1)
+GO
+-- ROUTE_CODE_LINE_TYPE (RouteTypeEnum): clsRouteTypeVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('ROUTE_CODE_LINE_TYPE', 'DEPOT', 'Depot', 1),
+    ('ROUTE_CODE_LINE_TYPE', 'AREA', 'Area', 2), ('ROUTE_CODE_LINE_TYPE', 'WAYPOINT', 'Way point', 3)
+GO
+-- ROUTING_OPERATION_TYPE (eRoutingOperationType): clsRoutingOperation, clsRoutingOperationTypeVar and clsMFGJob by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('ROUTING_OPERATION_TYPE', 'PRODUCT', 'Product', 1),
+    ('ROUTING_OPERATION_TYPE', 'STANDARDCOMMENT', 'Standard comment', 2), ('ROUTING_OPERATION_TYPE', 'FREECOMMENT', 'Free comment', 3)
+GO
+-- SALES_ORDER_PHYSICAL_STATUS (eSalesOrdPhysicalStatus): clsPalletLoad, clsStockForecast and the sales order classes by NumField1 and Value, clsSalesOrder_Template by Code.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('SALES_ORDER_PHYSICAL_STATUS', '1', 'Entered', 1, '1'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '2', 'Confirmed', 2, '2'), ('SALES_ORDER_PHYSICAL_STATUS', '3', 'Pick job generated', 3, '3'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '4', 'Part picked', 4, '4'), ('SALES_ORDER_PHYSICAL_STATUS', '5', 'Picked', 5, '5'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '6', 'Despatched', 6, '6'), ('SALES_ORDER_PHYSICAL_STATUS', '7', 'Delivered', 7, '7'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '8', 'Cancelled', 8, '8'), ('SALES_ORDER_PHYSICAL_STATUS', '9', 'Forecast', 9, '9'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '10', 'In transit', 10, '10'), ('SALES_ORDER_PHYSICAL_STATUS', '11', 'On order', 11, '11'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '12', 'Order sent', 12, '12'), ('SALES_ORDER_PHYSICAL_STATUS', '13', 'Dispatched', 13, '13'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '14', 'Dispatched partial return to stock', 14, '14'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '15', 'Dispatched returned to stock', 15, '15'), ('SALES_ORDER_PHYSICAL_STATUS', '16', 'Out despatch', 16, '16'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '17', 'Short despatch', 17, '17'), ('SALES_ORDER_PHYSICAL_STATUS', '18', 'Over despatch', 18, '18'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '19', 'Invoiced', 19, '19'), ('SALES_ORDER_PHYSICAL_STATUS', '20', 'Statemented', 20, '20'),
+    ('SALES_ORDER_PHYSICAL_STATUS', '21', 'Action', 21, '21'), ('SALES_ORDER_PHYSICAL_STATUS', '22', 'Complete', 22, '22')
+GO
+-- SERVICE_CHARGE_STATUS (e_ServiceChargeStatus): clsWMS_Variables by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SERVICE_CHARGE_STATUS', 'ENTERED', 'Entered', 1),
+    ('SERVICE_CHARGE_STATUS', 'PRICED', 'Priced', 2), ('SERVICE_CHARGE_STATUS', 'READYTOINVOICE', 'Ready to invoice', 3),
+    ('SERVICE_CHARGE_STATUS', 'PREINVOICE', 'Pre invoice', 4), ('SERVICE_CHARGE_STATUS', 'INVOICED', 'Invoiced', 5),
+    ('SERVICE_CHARGE_STATUS', 'CANCELLED', 'Cancelled', 6), ('SERVICE_CHARGE_STATUS', 'PROCESSED', 'Processed', 7),
+    ('SERVICE_CHARGE_STATUS', 'NONINVOICEABLE', 'Non invoiceable', 8)
+GO
+-- SERVICE_CREDIT_STATUS (e_ServiceCreditStatus): clsWMS_Variables by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SERVICE_CREDIT_STATUS', 'ENTERED', 'Entered', 1),
+    ('SERVICE_CREDIT_STATUS', 'PRICED', 'Priced', 2), ('SERVICE_CREDIT_STATUS', 'READYTOINVOICE', 'Ready to invoice', 3),
+    ('SERVICE_CREDIT_STATUS', 'PREINVOICE', 'Pre invoice', 4), ('SERVICE_CREDIT_STATUS', 'INVOICED', 'Invoiced', 5),
+    ('SERVICE_CREDIT_STATUS', 'CANCELLED', 'Cancelled', 6), ('SERVICE_CREDIT_STATUS', 'PROCESSED', 'Processed', 7),
+    ('SERVICE_CREDIT_STATUS', 'NONINVOICEABLE', 'Non invoiceable', 8)
+GO
+-- STOCKTAKE_STATUS (eStocktakeStatus): clsStocktake and clsStocktakeLine by NumField1, clsPurchaseOrderLine by Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('STOCKTAKE_STATUS', 'GENERATED', 'Generated', 1, '1'),
+    ('STOCKTAKE_STATUS', 'COUNTSHEETPRINTED', 'Count sheet printed', 2, '2'), ('STOCKTAKE_STATUS', 'COUNTCOMPLETED', 'Count completed', 3, '3'),
+    ('STOCKTAKE_STATUS', 'ENTRYCOMPLETED', 'Entry completed', 4, '4'), ('STOCKTAKE_STATUS', 'UPDATED', 'Updated', 5, '5'),
+    ('STOCKTAKE_STATUS', 'CANCELLED', 'Cancelled', 6, '6'), ('STOCKTAKE_STATUS', 'CREATEDTRANSCANCELLED', 'Created trans cancelled', 7, '7')
+GO
+-- STORAGE_CALC_TYPE (eStorageCalcType): clsStockSnapshot and clsWMS_InvoicePrint by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STORAGE_CALC_TYPE', 'VIRTUALPALLETBYPRODUCTBIN', 'Virtual pallet by product bin', 1),
+    ('STORAGE_CALC_TYPE', 'BINCLASS', 'Bin class', 2), ('STORAGE_CALC_TYPE', 'ACTUALPALLETS', 'Actual pallets', 3),
+    ('STORAGE_CALC_TYPE', 'CUBIC', 'Cubic', 4)
+GO
+-- SUBCONTRACTOR_PAYMENT_STATUS (eSubcontractorPaymentStatus): clsSubcontractorPaymentStatusVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SUBCONTRACTOR_PAYMENT_STATUS', 'ENTERED', 'Entered', 1),
+    ('SUBCONTRACTOR_PAYMENT_STATUS', 'CANCELLED', 'Cancelled', 2)
+GO
+-- SUBCONTRACTOR_WORKING_TYPE (eSubcontractorWorkingType): clsSubcontractorVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SUBCONTRACTOR_WORKING_TYPE', 'PICKUP', 'Pickup', 1),
+    ('SUBCONTRACTOR_WORKING_TYPE', 'DELIVERY', 'Delivery', 2)
+GO
+-- TRACEABLE_WHEN (eTraceableWhen): clsProductTraceability by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRACEABLE_WHEN', 'INONLY', 'In only', 1),
+    ('TRACEABLE_WHEN', 'OUTONLY', 'Out only', 2), ('TRACEABLE_WHEN', 'INANDOUT', 'In and out', 3), ('TRACEABLE_WHEN', 'DESPATCH', 'Despatch', 4),
+    ('TRACEABLE_WHEN', 'MOBILESCANIN', 'Mobile scan in', 5), ('TRACEABLE_WHEN', 'MOBILESCANOUT', 'Mobile scan out', 6)
+GO
+-- TRACKING_LOCATION (e_LocationReferenceType): clsConsignmentLine, clsCNItemLine, clsStockOrder, clsConsignmentPlanning and clsTMS_Manifest by Value and NumField1, clsSalesOrder by Code.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('TRACKING_LOCATION', '1', 'Pickup', 1, '1'),
+    ('TRACKING_LOCATION', '2', 'Destination', 2, '2'), ('TRACKING_LOCATION', '3', 'Warehouse depot', 3, '3'),
+    ('TRACKING_LOCATION', '4', 'Manifest', 4, '4'), ('TRACKING_LOCATION', '5', 'On forwarding', 5, '5'),
+    ('TRACKING_LOCATION', '6', 'Entered', 6, '6'), ('TRACKING_LOCATION', '7', 'Container pickup point', 7, '7'),
+    ('TRACKING_LOCATION', '8', 'Container return point', 8, '8'), ('TRACKING_LOCATION', '9', 'Arrival bay', 9, '9'),
+    ('TRACKING_LOCATION', '10', 'Off site', 10, '10')
+GO
+-- TRACKING_STATUS (e_TrackingStatus): clsTrackingParams, clsManifestLine, clsAutoManifest, clsConsignmentPlanning and clsTMS_Manifest by NumField1 and Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('TRACKING_STATUS', 'PICKUP', 'Pickup', 1, '1'),
+    ('TRACKING_STATUS', 'PROPOSED', 'Proposed', 2, '2'), ('TRACKING_STATUS', 'READY', 'Ready', 3, '3'),
+    ('TRACKING_STATUS', 'NOTIFIED', 'Notified', 4, '4'), ('TRACKING_STATUS', 'ACTIVE', 'Active', 5, '5'),
+    ('TRACKING_STATUS', 'DELIVERED', 'Delivered', 6, '6'), ('TRACKING_STATUS', 'COMPLETED', 'Completed', 7, '7'),
+    ('TRACKING_STATUS', 'CONFIRMED', 'Confirmed', 8, '8'), ('TRACKING_STATUS', 'POD_REQUIRED', 'POD required', 9, '9'),
+    ('TRACKING_STATUS', 'NOTDELIVERED', 'Not delivered', 10, '10'), ('TRACKING_STATUS', 'SCHEDULED', 'Scheduled', 11, '11'),
+    ('TRACKING_STATUS', 'UNABLETOPICKUP', 'Unable to pickup', 12, '12'), ('TRACKING_STATUS', 'RETURNING', 'Returning', 13, '13'),
+    ('TRACKING_STATUS', 'PICKEDUP', 'Picked up', 14, '14'), ('TRACKING_STATUS', 'PICKUPINPROGRESS', 'Pickup in progress', 15, '15'),
+    ('TRACKING_STATUS', 'PICKUPEMPTY', 'Pickup empty', 16, '16'), ('TRACKING_STATUS', 'PICKUPEMPTYINPROGRESS', 'Pickup empty in progress', 17, '17'),
+    ('TRACKING_STATUS', 'PICKEDUPEMPTY', 'Picked up empty', 18, '18'), ('TRACKING_STATUS', 'SUPPLYEMPTY', 'Supply empty', 19, '19'),
+    ('TRACKING_STATUS', 'RETURNEMPTY', 'Return empty', 20, '20'), ('TRACKING_STATUS', 'COLLECTEMPTY', 'Collect empty', 21, '21'),
+    ('TRACKING_STATUS', 'COLLECTEMPTYINPROGRESS', 'Collect empty in progress', 22, '22'),
+    ('TRACKING_STATUS', 'COLLECTEDEMPTY', 'Collected empty', 23, '23'), ('TRACKING_STATUS', 'EMPTYINTRANSIT', 'Empty in transit', 24, '24'),
+    ('TRACKING_STATUS', 'DELETED', 'Deleted', 25, '25'), ('TRACKING_STATUS', 'LOADED', 'Loaded', 26, '26'),
+    ('TRACKING_STATUS', 'CANCELLED', 'Cancelled', 27, '27'), ('TRACKING_STATUS', 'SCAN_ON_TO_CLOSE_DEPOT', 'Scan on to close depot', 28, '28'),
+    ('TRACKING_STATUS', 'ONMANIFESTRETURNING', 'On manifest returning', 29, '29'),
+    ('TRACKING_STATUS', 'ONMANIFESTNDEL', 'On manifest not delivered', 30, '30'),
+    ('TRACKING_STATUS', 'ONMANIFESTUTP', 'On manifest unable to pickup', 31, '31'), ('TRACKING_STATUS', 'TRACKING', 'Tracking', 32, '32'),
+    ('TRACKING_STATUS', 'ATPICKUP', 'At pickup', 33, '33'), ('TRACKING_STATUS', 'ATDELIVERY', 'At delivery', 34, '34')
+GO
+-- TRIP_PLAN_BREAK_TYPE (eTripPlanBreakType): clsTripPlanBreakTypeVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRIP_PLAN_BREAK_TYPE', 'JOURNEYSTART', 'Journey start', 1),
+    ('TRIP_PLAN_BREAK_TYPE', 'REST', 'Rest', 2), ('TRIP_PLAN_BREAK_TYPE', 'NIGHTREST', 'Night rest', 3),
+    ('TRIP_PLAN_BREAK_TYPE', 'DESTINATION', 'Destination', 4), ('TRIP_PLAN_BREAK_TYPE', 'STATIONARYREST', 'Stationary rest', 5),
+    ('TRIP_PLAN_BREAK_TYPE', 'RESTDAY', 'Rest day', 6)
+GO
+-- TRIP_PLAN_STATUS (eTripPlanStatus): clsTripPlanStatusVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRIP_PLAN_STATUS', 'CANCELLED', 'Cancelled', -1),
+    ('TRIP_PLAN_STATUS', 'PROPOSED', 'Proposed', 1), ('TRIP_PLAN_STATUS', 'INTRANSIT', 'In transit', 2),
+    ('TRIP_PLAN_STATUS', 'COMPLETED', 'Completed', 3), ('TRIP_PLAN_STATUS', 'FINALISED', 'Finalised', 4)
+GO
+-- UOM_TYPE (eUOMType): clsUnitOfMeasure(_Cached), clsStockSnapshot and clsPackageNumber by NumField1, clsStockOrder by Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('UOM_TYPE', 'PALLET', 'Pallet', 1, '1'),
+    ('UOM_TYPE', 'KILOGRAM', 'Kilogram', 2, '2'), ('UOM_TYPE', 'LITRES', 'Litres', 3, '3'), ('UOM_TYPE', 'CUBIC', 'Cubic', 4, '4'),
+    ('UOM_TYPE', 'GRAM', 'Gram', 5, '5'), ('UOM_TYPE', 'MILLIGRAM', 'Milligram', 6, '6'), ('UOM_TYPE', 'KILOJOULE', 'Kilo joule', 7, '7'),
+    ('UOM_TYPE', 'METRES', 'Metres', 8, '8'), ('UOM_TYPE', 'SQUAREMETRES', 'Square metres', 9, '9'),
+    ('UOM_TYPE', 'PALLETSPACES', 'Pallet spaces', 10, '10'), ('UOM_TYPE', 'HALFPALLET', 'Half pallet', 11, '11'),
+    ('UOM_TYPE', 'LINE', 'Line', 12, '12'), ('UOM_TYPE', 'COUNT', 'Count', 13, '13'), ('UOM_TYPE', 'KILOLITRES', 'Kilolitres', 14, '14'),
+    ('UOM_TYPE', 'TONNE', 'Tonne', 15, '15'), ('UOM_TYPE', 'BASE', 'Base', 16, '16'), ('UOM_TYPE', 'SHIPMENT', 'Shipment', 17, '17')
+GO
+-- VEHICLE_STATUS (eFleetStatus): clsVehicleStatusVar and clsFleet by NumField1, clsTMS_Manifest by Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('VEHICLE_STATUS', 'PURCHASE', 'Purchase', 0, '0'),
+    ('VEHICLE_STATUS', 'AVAILABLE', 'Available', 1, '1'), ('VEHICLE_STATUS', 'RESERVED', 'Reserved', 2, '2'),
+    ('VEHICLE_STATUS', 'UNAVAILABLE', 'Unavailable', 3, '3'), ('VEHICLE_STATUS', 'REPAIR', 'Repair', 4, '4'),
+    ('VEHICLE_STATUS', 'STOLEN', 'Stolen', 6, '6'), ('VEHICLE_STATUS', 'RETIRED', 'Retired', 8, '8'), ('VEHICLE_STATUS', 'SOLD', 'Sold', 9, '9')
+GO
+-- WELNEVIK_REGISTER_STATUS (eWELNEVIKRegisterStatus): clsWELNEVIKRegisterStatusVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('WELNEVIK_REGISTER_STATUS', 'CREATED', 'Created', 0),
+    ('WELNEVIK_REGISTER_STATUS', 'CANCELLED', 'Cancelled', 1)
+GO
+-- WMS_BIN_LOCATION_TYPE (BinLocationType): clsBinLocationTypeVar (by BinLocationType) and clsServerQueue by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('WMS_BIN_LOCATION_TYPE', 'RECEIPT', 'Receipt', 1),
+    ('WMS_BIN_LOCATION_TYPE', 'DISPATCH', 'Dispatch', 2), ('WMS_BIN_LOCATION_TYPE', 'STORAGE', 'Storage', 3),
+    ('WMS_BIN_LOCATION_TYPE', 'TRANSIT', 'Transit', 4), ('WMS_BIN_LOCATION_TYPE', 'WORKINPROGRESS', 'Work in progress', 5),
+    ('WMS_BIN_LOCATION_TYPE', 'CROSSDOCK', 'Cross dock', 6), ('WMS_BIN_LOCATION_TYPE', 'DROPSHIP', 'Drop ship', 7)
+GO
+-- WORK_DIARY_STATUS (eWorkDiaryStatus): clsWorkDiaryStatusVar by NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('WORK_DIARY_STATUS', 'ENTERED', 'Entered', 1),
+    ('WORK_DIARY_STATUS', 'FINALISED', 'Finalised', 2)
+GO
 
 -- ==== Code lists read by an enum value: finance, orders, services and the shared classes ====
 

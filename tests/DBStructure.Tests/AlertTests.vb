@@ -23,12 +23,13 @@ Public Class AlertTests
             ' The consignment-created alert: its recipients' statement (the type's Value) and its template.
             Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedReceiver', @p0, '', 0, GETDATE(), 0, 0, 0, 0, '', 'Consignment created receiver')",
                                            "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
-            Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1)", EnumEmailAndExportType.Consignment_Created_Alert, lStatementID.ToString)
+            Add(typConnection, "UPDATE [Param] SET [Value] = @p1 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0", EnumEmailAndExportType.Consignment_Created_Alert, lStatementID.ToString)
+            Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Consignment_Created_Alert, ManageParameters.ReturnTypes.NumField1)
             TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
             Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
             Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .Message = "Your consignment is booked"}, typConnection))
             ' A consignment booked on the vehicle (Confirmed) with a delivery leg that is not automatic.
-            Dim lOnVehicleID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
+            Dim lOnVehicleID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'CONSIGNMENT', 'Consignment', 'TMS_Consignment', 'Consignment_Number', 'CN', '', 6, 1)"))
             Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders", .ReceiverTelephoneNo = "0400 000 001", .PhysicalStatusID = lOnVehicleID, .AutoPickup = 1, .AutoDelivery = 0}
             typConsignment.SenderAddress = New cls_Address With {.Address = "1 Main Street", .Suburb = "Springfield", .Postcode = "2000"}

@@ -4,9 +4,6 @@ Public Class AssetTests
     <Fact>
     Public Sub AnAssetIsNumberedTransferredAndDisposedWithATransactionForEachStep()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        For nType As Integer = 1 To 6
-            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
-        Next
         TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         Assert.True(clsAMS_Product.InsertAMS_Product(New cls_AMS_Product With {.Code = "LAPTOP", .Description = "Laptop", .Brand = "Acme"}, typConnection))
         Dim typProduct As cls_AMS_Product = clsAMS_Product.GetAMS_Product(" WHERE [AMS_Product].[Code] = 'LAPTOP'", typConnection)
@@ -32,9 +29,6 @@ Public Class AssetTests
     <Fact>
     Public Sub ASubAssetIsNumberedUnderItsParentAndGoesAndComesBackWithTheParentsDisposal()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        For nType As Integer = 1 To 6
-            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
-        Next
         TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
         Dim typParent As New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today, .PurchaseCost = 900}

@@ -1,12 +1,6 @@
 ''' <summary>Transport manifest templates and auto manifesting: manifests made from templates and consignments put onto their delivery run's manifest, on the stand-in database.</summary>
 Public Class AutoManifestTests
 
-    Private Shared Function SeedParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal iNumber As Integer) As Long
-        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Number", iNumber}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Number)", colParameters))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
     ''' <summary>The AUTO_NUMBER parameters MANIFEST and MANIFEST_TEMPLATE that number manifests and their templates (table, column, digits, starting number; the prefix comes from the depot).</summary>
     Private Shared Sub SeedManifestNumbering(ByVal typConnection As clsConnectionVars)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1), ('AUTO_NUMBER', 'MANIFEST_TEMPLATE', 'Manifest template', 'TMS_ManifestTemplate', 'ManifestNumber', '', '', 5, 1)"))
@@ -26,7 +20,6 @@ Public Class AutoManifestTests
     <Fact>
     Public Sub TemplateMakesTomorrowsManifestOnceADay()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
         SeedManifestNumbering(typConnection)
         Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
         Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(lDepotID, 0)
@@ -52,7 +45,6 @@ Public Class AutoManifestTests
     <Fact>
     Public Sub ManifestFromATemplateThatStartsTheDayAfterItsEntryKeepsThatDayForItsStartAndFinish()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
         SeedManifestNumbering(typConnection)
         Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(SeedDepot(typConnection, "SYD"), 0)
         typTemplate.EstStartDateTime = #1/6/2026 8:00:00 AM#
@@ -71,12 +63,10 @@ Public Class AutoManifestTests
     Public Sub ConsignmentsGoOntoTheirDeliveryRunsManifestInDropOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
         SeedManifestNumbering(typConnection)
-        Dim lEnteredID As Long = SeedParam(typConnection, "CONSIGN_OPER_STATUS", "ENTERED", CInt(eConsignOperStatus.Entered))
-        Dim lPickupID As Long = SeedParam(typConnection, "TRACKING_STATUS", "PICKUP", CInt(e_TrackingStatus.Pickup))
-        SeedParam(typConnection, "TRACKING_STATUS", "SCHEDULED", CInt(e_TrackingStatus.Scheduled))
-        Dim lSenderLocationID As Long = SeedParam(typConnection, "TRACKING_LOCATION", "SENDER", 1)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CInt(eConsignOperStatus.Entered), ManageParameters.ReturnTypes.NumField1)
+        Dim lPickupID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", CInt(e_TrackingStatus.Pickup), ManageParameters.ReturnTypes.NumField1)
+        Dim lSenderLocationID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
         Dim typRun As New cls_DeliveryRun With {.Code = "NTH", .Description = "North side", .DepotID = lDepotID}
         Assert.True(clsDeliveryRun.InsertDeliveryRun(typRun, typConnection))

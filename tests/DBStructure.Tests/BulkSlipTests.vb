@@ -58,9 +58,8 @@ Public Class BulkSlipTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
         ' The slip's statuses are looked up by their Value.
-        Dim sStatus As String = "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('CUSTOMER_ORDER_PHYSICAL_STATUS', @Code, @Code, @Status, @Status)"
-        Dim lEnteredID As Long = Insert(typConnection, sStatus, New Hashtable From {{"@Code", "ENT"}, {"@Status", CInt(eCustOrdPhysicalStatus.Entered)}})
-        Dim lCancelledID As Long = Insert(typConnection, sStatus, New Hashtable From {{"@Code", "CAN"}, {"@Status", CInt(eCustOrdPhysicalStatus.Cancelled)}})
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Entered)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Cancelled)
         Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}
         Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection), typConnection.chlHandler.GetMessageHistory())
         Dim lBolt As Long = AddStockedProduct(typConnection, "BOLT", 6, 0)
@@ -87,7 +86,6 @@ Public Class BulkSlipTests
     <Fact>
     Public Sub OrdersLockedForABulkSlipByAnotherUserAreNamedAndHoldTheSlipBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'BULK_PICK', 'Bulk pick slip', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.Bulk_Pick_Slip_Creation)}})
         Dim lAnnaID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')", New Hashtable)
         Dim lBenID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ben', 'Ben')", New Hashtable)
         Dim lstOrderIDs As New List(Of Long)
@@ -112,7 +110,6 @@ Public Class BulkSlipTests
     <Fact>
     Public Sub SalesOrdersLockedByAnotherUserAreTakenOffTheSlipWhenTheUserAgrees()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'SALES_ORDER', 'Sales order', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.SalesOrder)}})
         Dim lAnnaID As Long = Insert(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')", New Hashtable)
         Dim lstOrderIDs As New List(Of Long)
         For Each sOrderNo In {"SO0001", "SO0002"}

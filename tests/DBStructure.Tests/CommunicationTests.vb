@@ -126,9 +126,9 @@ Public Class CommunicationTests
         Dim db = typConnection.dbcConnector
         Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CRM_REFERENCE_TYPE', 'DEBTOR', 'Debtor', @Enum)", New Hashtable From {{"@Enum", CInt(ReferenceType.DEBTOR)}}))
         Dim lDebtorTypeID As Long = db.Identity
-        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', @Enum, @Receiver)",
+        Assert.True(db.ExecSQL("UPDATE [Param] SET [NumField3] = @Receiver WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum",
                                New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.Invoice)}, {"@Receiver", lDebtorTypeID}}))
-        Dim lInvoiceTypeID As Long = db.Identity
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Invoice mail", .TemplateForID = lInvoiceTypeID, .Sender = "accounts@example.com",
                                                                .Subject = "Invoice <<INVOICENO>>", .Active = 1, .Filename = "Invoice <<INVOICENO>>", .DefaultPath = ""}
 

@@ -14,7 +14,7 @@ Public Class ConsignmentRecordsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim lFieldID As Long = AddRule(typConnection, "CONSIGNMENT_CHANGE_LOG_FIELD", "Status")
-        Dim lDeliveredID As Long = AddRule(typConnection, "TRACKING_STATUS", "DELIVERED")
+        Dim lDeliveredID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Delivered, ManageParameters.ReturnTypes.NumField1)
         Dim lDamagedID As Long = AddRule(typConnection, "PDA_NOT_DELIVERED_REASON", "DMG")
         ' The reason codes sent for a consignment's status: in general, for one PDA reason, and for one debtor.
         AddRule(typConnection, "CONSIGNMENT_CHANGE_LOG_REASON_FIELD", "ANY", lFieldID, "DELIVERED", "", "GEN", "E1")
@@ -60,8 +60,8 @@ Public Class ConsignmentRecordsTests
     Public Sub VehiclesItemForAttentionIsCompletedByItsRepairJob()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' Item statuses keep their number in NumField1 (0 open, 1 repaired); job status 5 is a finished repair.
-        Dim lOpenID As Long = AddRule(typConnection, "REPAIRS_ITEM_STATUS", "OPEN", 0)
-        Dim lRepairedID As Long = AddRule(typConnection, "REPAIRS_ITEM_STATUS", "REPAIRED", 1)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "REPAIRS_ITEM_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
+        Dim lRepairedID As Long = clsParamVar.GetID(typConnection, "REPAIRS_ITEM_STATUS", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lFinishedID As Long = AddRule(typConnection, "REPAIRS_JOB_STATUS", "FINISHED", 5)
         Assert.True(clsTMS_ItemForAttention.InsertTMS_ItemForAttention(New cls_TMS_ItemForAttention With {.FleetID = 3, .EnteredDate = #3/2/2026#, .RequiredDate = #3/9/2026#, .ItemDesc = "Brake light", .StatusID = lOpenID}, typConnection))
         Dim typItem As cls_TMS_ItemForAttention = clsTMS_ItemForAttention.GetTMS_ItemForAttention(" WHERE [FleetID] = 3", typConnection)

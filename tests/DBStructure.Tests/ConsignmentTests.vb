@@ -124,8 +124,7 @@ Public Class ConsignmentTests
     Public Sub ConfirmedPreDeliveryBooksTheConsignmentIn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' PREDELIVERY_CONFIRM_RESULT: 1 books the consignment in, 9 rejects it.
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", 1)
-        TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "REJECTED", 9)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long = SeedConsignment(typConnection, "CN000001")
         Dim typBooking As New cls_TMS_CNPreDelivery With {.BookedWith = "Jo at the dock", .ConfirmationResultID = lConfirmedID, .BookinDate = #3/12/2026#, .DateCreated = #3/10/2026#}
         typBooking.CNPreDeliveryLines.Add(New cls_TMS_CNPreDeliveryLine With {.ConsignmentID = lConsignmentID, .ConfirmedDeliveryDate = #3/12/2026#, .Notes = "Rear gate"})
@@ -226,7 +225,7 @@ Public Class ConsignmentTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'COPY_PRE_DELIVERY_LINES', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed))
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed), ManageParameters.ReturnTypes.NumField1)
         ' A consignment as saved, with no instructions yet.
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions]) VALUES ('CN000001', '')"))
         Dim lConsignmentID As Long = dbc.Identity
@@ -239,7 +238,7 @@ Public Class ConsignmentTests
         Assert.True(clsPreDeliveryConfirmation.InsertOrUpdate_PreDeliveryConfirmation(typConfirmation, typConnection), typConnection.chlHandler.GetMessageHistory())
 
         ' The attempt as a line of text: the day it was made, the result, the date confirmed and the notes.
-        Dim sAttempt As String = Today.ToString("dd/MM/yyyy") & " CONFIRMED 12/03/2026 Rear gate" & vbCrLf
+        Dim sAttempt As String = Today.ToString("dd/MM/yyyy") & " Date confirmed 12/03/2026 Rear gate" & vbCrLf
         Assert.Equal(sAttempt, dbc.GetDataSet("SELECT [Instructions] FROM [CustomerOrder] WHERE [ID] = @ID", New Hashtable From {{"@ID", lOrderID}}).Tables(0).Rows(0)(0).ToString)
         Assert.Equal(sAttempt, dbc.GetDataSet("SELECT [Instructions] FROM [TMS_Consignment] WHERE [ID] = @ID", New Hashtable From {{"@ID", lConsignmentID}}).Tables(0).Rows(0)(0).ToString)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -250,8 +249,7 @@ Public Class ConsignmentTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         ' New lines start Unknown (result 0); once e-mailed they read DetailsSentByEmail (10).
-        TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "UNKNOWN", CInt(clsPreDeliveryConfirmation.enumResult.Unknown))
-        Dim lEmailedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "EMAILED", CInt(clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail))
+        Dim lEmailedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", CInt(clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail), ManageParameters.ReturnTypes.NumField1)
         ' The e-mail queue's statuses, run types and numbering, and a template for pre-delivery confirmations.
         TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         Dim lCreatedID As Long = TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
@@ -259,9 +257,7 @@ Public Class ConsignmentTests
         TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "PREDELIVERY", EnumEmailLogRunType.PreDeliveryConfirmation)
         TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "PREDELIVERY", EnumEmailLogDetailRunType.PreDeliveryConfirmation)
         TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', @Code, 'Pre-delivery confirmation', @Enum)",
-                                New Hashtable From {{"@Code", "PREDELIVERY_CONFIRM"}, {"@Enum", CInt(EnumEmailAndExportType.PreDeliveryConfirmation)}}))
-        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(New cls_EmailDocumentTemplate With {.TemplateName = "Pre-delivery", .TemplateForID = dbc.Identity, .Sender = "dispatch@example.test", .Subject = "Please confirm", .Active = 1, .Filename = "", .DefaultPath = ""}, typConnection))
+        Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(New cls_EmailDocumentTemplate With {.TemplateName = "Pre-delivery", .TemplateForID = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.PreDeliveryConfirmation, ManageParameters.ReturnTypes.NumField1), .Sender = "dispatch@example.test", .Subject = "Please confirm", .Active = 1, .Filename = "", .DefaultPath = ""}, typConnection))
         ' A receiver with a default e-mail address, and a manifest carrying one of its customer orders back to it.
         Assert.True(dbc.ExecSQL("INSERT INTO [SenderReceiver] ([Code], [Name], [PreDeliveryConfirmation]) VALUES ('R1', 'Bolt Traders', 1)"))
         Dim lReceiverID As Long = dbc.Identity
@@ -295,9 +291,6 @@ Public Class ConsignmentTests
     Public Sub RegisteredConsignmentNumberIsUsedByTheConsignmentThatTakesIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' CONSIGNMENT_NUMBER_STATUS rows keep the status in NumField1: 1 available, 2 used, 3 cancelled; the calling program reads them once.
-        For Each eStatus As eConsignmentNumberStatus In {eConsignmentNumberStatus.Available, eConsignmentNumberStatus.Used, eConsignmentNumberStatus.Cancelled}
-            TestDatabase.AddParam(typConnection, "CONSIGNMENT_NUMBER_STATUS", eStatus.ToString.ToUpper, CInt(eStatus))
-        Next
         Dim clsStatuses As New clsConsignmentNumberStatus(typConnection)
         Dim lAvailableID As Long = clsConsignmentNumberStatus.Available.ID
         Dim typNumbers() As cls_CNRegister = {New cls_CNRegister With {.ConsignmentNumber = "ACM0001", .SenderReceiverID = 5, .StatusID = lAvailableID},

@@ -15,10 +15,9 @@ Public Class CustomerOrderTests
         Return typConnection
     End Function
 
-    ''' <summary>A CUSTOMER_ORDER_PHYSICAL_STATUS parameter (NumField1 holds eCustOrdPhysicalStatus); returns its ID.</summary>
-    Friend Shared Function AddOrderStatus(ByVal typConnection As clsConnectionVars, ByVal eStatus As eCustOrdPhysicalStatus) As Long
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CUSTOMER_ORDER_PHYSICAL_STATUS', @Code, @Code, @Status)", New Hashtable From {{"@Code", eStatus.ToString()}, {"@Status", CInt(eStatus)}}))
-        Return typConnection.dbcConnector.Identity
+    ''' <summary>The shipped CUSTOMER_ORDER_PHYSICAL_STATUS row of a status (NumField1 holds eCustOrdPhysicalStatus); returns its ID.</summary>
+    Friend Shared Function OrderStatus(ByVal typConnection As clsConnectionVars, ByVal eStatus As eCustOrdPhysicalStatus) As Long
+        Return clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eStatus, ManageParameters.ReturnTypes.NumField1)
     End Function
 
     ''' <summary>A stock row of product 31 of principal 3 in warehouse 4; returns its ID.</summary>
@@ -47,7 +46,7 @@ Public Class CustomerOrderTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddOrderNumbering(typConnection)
         Dim lStockID As Long = AddStockRow(typConnection)
-        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
 
         Dim sOrderNo As String = clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection)
         Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [CustomerOrderID], [SOHQuantity] FROM [CustomerOrderLine]")
@@ -67,8 +66,8 @@ Public Class CustomerOrderTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddOrderNumbering(typConnection)
         Dim lStockID As Long = AddStockRow(typConnection)
-        Dim lEnteredID As Long = AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
-        Dim lConfirmedID As Long = AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Confirmed)
+        Dim lEnteredID As Long = OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lConfirmedID As Long = OrderStatus(typConnection, eCustOrdPhysicalStatus.Confirmed)
         Dim typOrder As cls_CustomerOrder = NewCustomerOrder(lEnteredID, AddCartonUOM(typConnection))
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
 
@@ -90,7 +89,7 @@ Public Class CustomerOrderTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddOrderNumbering(typConnection)
         Dim lStockID As Long = AddStockRow(typConnection)
-        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
 
         Dim typRead As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrderAllDetails(typOrder.ID, typConnection)
@@ -110,7 +109,7 @@ Public Class CustomerOrderTests
         ' The carrier tab is on: the order's packages for the carrier are saved with it.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'SHOW_CARRIER_TAB', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
         Dim lPalletID As Long = TestDatabase.AddParam(typConnection, "PACKAGE_TYPE", "PLT", 0)
-        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         typOrder.CustomerOrderShipmentDetails.Add(New cls_CustomerOrderShipmentDetail With {.Qty = 2, .PackageTypeID = lPalletID, .PackageWeight = 120.5D, .TotalWeight = 241D, .Length = 1.2D, .Width = 1D, .Height = 1.5D, .Volume = 3.6D})
 
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
@@ -155,7 +154,7 @@ Public Class CustomerOrderTests
         AddOrderNumbering(typConnection)
         AddStockRow(typConnection)
         Dim lServiceID As Long = TestDatabase.AddParam(typConnection, "SERVICE_CODE", "PALLET", 0)
-        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         typOrder.CustomerOrderExtraCharges = {New cls_CustomerOrderExtraCharges With {.ChargeID = lServiceID, .ChargeQuantity = 2, .ChargeRate = 15, .ChargeTotal = 30, .Description = "Pallet handling", .ManualOverride = DBConnector.YesNoType.Yes}}
 
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
@@ -177,7 +176,7 @@ Public Class CustomerOrderTests
         AddStockRow(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [WarehouseID]) VALUES ('PAL0001', 4)"))
         Dim lPackageID As Long = typConnection.dbcConnector.Identity
-        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         typOrder.PackageLines.Add(New cls_CustomerOrderPackage With {.PackageID = lPackageID})
 
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
@@ -192,7 +191,7 @@ Public Class CustomerOrderTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddOrderNumbering(typConnection)
         AddStockRow(typConnection)
-        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
         Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "docket" & Guid.NewGuid().ToString("N") & ".pdf")
 

@@ -23,7 +23,7 @@ Public Class DistributionTests
     Public Sub SupplierInvoicesAreDistributedIntoOneJournalWithALinePerAccount()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
         AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
         Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
@@ -68,7 +68,7 @@ Public Class DistributionTests
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
             AddParam(typConnection, "JOURNAL_TYPE", "GEN", 1)
             AddParam(typConnection, "JOURNAL_TYPE", "REVAL", 12)
-            Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
+            Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
             AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
             Dim lManualID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
             ' Sales 100.00 and GST 10.00 against trade debtors (GL account 12, the client's) 110.00.
@@ -105,7 +105,7 @@ Public Class DistributionTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
         AddParam(typConnection, "JOURNAL_TYPE", "DJNL", 6)
-        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", eDocumentReferenceType.Debtor_Journal)
+        Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Journal, ManageParameters.ReturnTypes.NumField1)
         AddAutoNumber(typConnection, "DEBTOR_JOURNAL", "FMS_DebtorJournal", "JournalNo", "DJ")
         Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
         Dim lDebtorsID As Long = LedgerTests.AddGLAccount(typConnection, "1200")
@@ -133,7 +133,7 @@ Public Class DistributionTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
         AddParam(typConnection, "JOURNAL_TYPE", "CJNLD", 9)
-        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CJNL", eDocumentReferenceType.Creditor_Journal)
+        Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Journal, ManageParameters.ReturnTypes.NumField1)
         AddAutoNumber(typConnection, "CREDITOR_JOURNAL", "FMS_CreditorJournal", "JournalNo", "CJ")
         Dim lStockID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
         Dim lCreditorsID As Long = LedgerTests.AddGLAccount(typConnection, "2100")
@@ -163,8 +163,8 @@ Public Class DistributionTests
         Try
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
-            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
-            Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
+            Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
+            Dim lPaymentDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Payment, ManageParameters.ReturnTypes.NumField1)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
             AddParam(typConnection, "JOURNAL_TYPE", "MASS", eJournalType.Mass_Transactions_Journal)
@@ -205,8 +205,8 @@ Public Class DistributionTests
             ' The parameters in the order the receivables tests add them: clsCashReceipt keeps their IDs for the process.
             AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
             AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
-            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-            Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+            Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
+            Dim lReceiptDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.NumField1)
             AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
             AddParam(typConnection, "JOURNAL_TYPE", "CRCPT", 5)
@@ -248,7 +248,7 @@ Public Class DistributionTests
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
             AddParam(typConnection, "JOURNAL_TYPE", "DEPR", 18)
-            Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DEPR", 17)
+            Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 17, ManageParameters.ReturnTypes.NumField1)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
             Dim lDeprID As Long = typConnection.dbcConnector.Identity()
             ' The depreciation screen's rows: each with its asset's category and expense account 70.
@@ -278,7 +278,6 @@ Public Class DistributionTests
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
             AddParam(typConnection, "JOURNAL_TYPE", "DEPR", 18)
-            AddParam(typConnection, "DOCUMENT_REF_TYPE", "DEPR", 17)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
             ' A row without an expense account: the client's ledger gives it no lines.
             Dim dtvDepreciation As New DataView(typConnection.dbcConnector.GetDataTable("SELECT [ID], [AssetID], [BookDepr], 2 AS [CategoryID], 0 AS [GLAccountID], 0 AS [GLLocationID], [DeprDate] FROM [AMS_Depreciation]"))

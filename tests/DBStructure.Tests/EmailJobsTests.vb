@@ -11,6 +11,13 @@ Public Class EmailJobsTests
         Return typConnection.dbcConnector.Identity
     End Function
 
+    ''' <summary>The shipped EXPORT_MAILING_TYPE row of a mailing type, given the site's mail-merge statement (TextField1); returns its ID.</summary>
+    Friend Shared Function MailingType(typConnection As clsConnectionVars, eType As EnumEmailAndExportType, sTextField1 As String) As Long
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [TextField1] = @Text WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum", New Hashtable From {{"@Enum", CInt(eType)}, {"@Text", sTextField1}}))
+        clsParamVar.Reset(typConnection, "EXPORT_MAILING_TYPE")
+        Return clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eType, ManageParameters.ReturnTypes.NumField1)
+    End Function
+
     ''' <summary>The statuses and numbering of the queue, the run types of one document, and the EMAIL_TEMPLATE folder.</summary>
     Friend Shared Function PrepareQueue(typConnection As clsConnectionVars, eRunType As EnumEmailLogRunType, eDetailRunType As EnumEmailLogDetailRunType) As String
         AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
@@ -37,7 +44,7 @@ Public Class EmailJobsTests
 
     ''' <summary>The mailing type of a document with its mail-merge statement, and its template.</summary>
     Friend Shared Sub AddMailing(typConnection As clsConnectionVars, sFolder As String, eType As EnumEmailAndExportType, sMergeName As String, sSubject As String, sFilename As String)
-        AddTemplate(typConnection, sFolder, AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType, sMergeName), sSubject, sFilename)
+        AddTemplate(typConnection, sFolder, MailingType(typConnection, eType, sMergeName), sSubject, sFilename)
     End Sub
 
     ''' <summary>A creditor, prospect or debtor with one default e-mail address; returns its ID.</summary>
@@ -78,9 +85,9 @@ Public Class EmailJobsTests
         ' The mailing type's statement names the document's receiver (NumField4), and its flag sends it through the generic builder.
         Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_RECEIVER', 'SELECT [CustomerID] AS [ReceiverID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order receiver')"))
         Dim lStatementID As Long = db.Identity
-        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [NumField4], [FlagField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @Enum, @Receiver, @Statement, 1, 'MAILMERGE_CUSTOMER_ORDER')",
+        Assert.True(db.ExecSQL("UPDATE [Param] SET [NumField3] = @Receiver, [NumField4] = @Statement, [FlagField1] = 1, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum",
                                New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CustomerOrder)}, {"@Receiver", lDebtorTypeID}, {"@Statement", lStatementID}}))
-        AddTemplate(typConnection, sFolder, db.Identity, "Order <<ORDERNO>> despatched", "Docket_<<ORDERNO>>")
+        AddTemplate(typConnection, sFolder, clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1), "Order <<ORDERNO>> despatched", "Docket_<<ORDERNO>>")
         Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
         Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [CustomerID], [Reference]) VALUES ('CO-7', @Debtor, 'PO 55')", New Hashtable From {{"@Debtor", lDebtorID}}))
 
@@ -279,9 +286,9 @@ Public Class EmailJobsTests
         AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         ' The mailing type's Value names the statement that lists the document's mobile numbers.
         Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_MOBILES', 'SELECT [DestinationTelephoneNo] AS [TelephoneNo] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order mobiles')"))
-        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @Enum, @Statement, 'MAILMERGE_CUSTOMER_ORDER')",
+        Assert.True(db.ExecSQL("UPDATE [Param] SET [Value] = @Statement, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum",
                                New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CustomerOrder)}, {"@Statement", CStr(db.Identity)}}))
-        Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Shipped", .TemplateForID = db.Identity, .Message = "Order <<OrderNo>> has shipped"}, typConnection))
+        Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Shipped", .TemplateForID = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1), .Message = "Order <<OrderNo>> has shipped"}, typConnection))
         Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '0', '61')"))
         Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [DestinationTelephoneNo]) VALUES ('CO-7', '0400 111 222')"))
         Dim lOrderID As Long = db.Identity

@@ -33,7 +33,7 @@ Public Class EmailQueueTests
         Dim sFolder As String = PrepareQueue(typConnection)
         AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "CRM_NOTES", EnumEmailLogRunType.CRM_Notes)
         AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "CRM_NOTES", EnumEmailLogDetailRunType.CRM_Notes)
-        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CRM_NOTES", EnumEmailAndExportType.CRM_Notes, "MAILMERGE_CRM_NOTES")
+        Dim lMailTypeID As Long = EmailJobsTests.MailingType(typConnection, EnumEmailAndExportType.CRM_Notes, "MAILMERGE_CRM_NOTES")
         TestDatabase.AddAutoNumber(typConnection, "CRM_NOTES", "CRM_Notes", "TxnNo", "CN")
         Dim lNoteTypeID As Long = AddEnumParam(typConnection, "CRM_NOTES_TYPE", "GENERAL", 0)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
@@ -87,7 +87,7 @@ Public Class EmailQueueTests
     Public Sub SmsTemplateIsSavedAndADocumentsSmsIsLoggedOnceWithItsLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPendingID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        Dim lTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CONSIGNMENT", EnumEmailAndExportType.Consignment_ForDebtor)
+        Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Consignment_ForDebtor, ManageParameters.ReturnTypes.NumField1)
         Dim typTemplate As New cls_SMSTemplate With {.TemplateName = "Delivery", .TemplateForID = lTypeID, .Message = "Your goods <<CONNOTE>> are on their way", .SMSSetupID = 2}
 
         Assert.True(clsSMSTemplate.InsertSMSTemplate(typTemplate, typConnection))
@@ -169,7 +169,7 @@ Public Class EmailQueueTests
         Dim sFolder As String = PrepareQueue(typConnection)
         AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "STATEMENT", EnumEmailLogRunType.Statement)
         AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "STATEMENT", EnumEmailLogDetailRunType.Statement)
-        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "DEBTOR_STATEMENT", EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT")
+        Dim lMailTypeID As Long = EmailJobsTests.MailingType(typConnection, EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT")
         Dim lAccountsID As Long = AddEnumParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 0)
         Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
         Dim lDebtorID As Long = db.Identity
@@ -203,8 +203,8 @@ Public Class EmailQueueTests
         Dim sFolder As String = PrepareQueue(typConnection)
         AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
         AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
-        Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE")
-        Dim lInvoiceTypeID As Long = AddEnumParam(typConnection, "INVOICE_RECORD_TYPE", "INVOICE", eInvoiceRecordType.Invoice)
+        Dim lMailTypeID As Long = EmailJobsTests.MailingType(typConnection, EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE")
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "INVOICE_RECORD_TYPE", eInvoiceRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
         Dim lDebtorID As Long = db.Identity
         Assert.True(db.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = 0, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR, .EmailAddress = "accounts@acme.test", .IsDefault = 1}, typConnection)))

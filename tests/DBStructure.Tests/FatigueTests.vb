@@ -7,9 +7,6 @@ Public Class FatigueTests
     ''' seeded first, so their IDs are the same in every test (clsTripPlanStatusVar keeps them).
     ''' </summary>
     Friend Shared Function SeedTripPlanning(ByVal typConnection As clsConnectionVars, ByRef lDriverID As Long) As Long
-        For Each eStatus As eTripPlanStatus In {eTripPlanStatus.Cancelled, eTripPlanStatus.Proposed, eTripPlanStatus.InTransit, eTripPlanStatus.Completed, eTripPlanStatus.Finalised}
-            TestDatabase.AddParam(typConnection, "TRIP_PLAN_STATUS", eStatus.ToString.ToUpper, eStatus)
-        Next
         TestDatabase.AddAutoNumber(typConnection, "TRIP_PLAN", "TMS_TripPlan", "TripPlanNo", "TP")
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TimeZone] ([Code], [Description], [TimeZoneID], [Offset], [DSTUsedFlag]) VALUES ('QLD', 'Brisbane', 'E. Australia Standard Time', 10, 0)"))
         Dim lTimeZoneID As Long = typConnection.dbcConnector.Identity
@@ -96,8 +93,7 @@ Public Class FatigueTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lDriverID As Long
         Dim lTimeZoneID As Long = SeedTripPlanning(typConnection, lDriverID)
-        Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
-        TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
+        Dim lStandardID As Long = clsParamVar.GetID(typConnection, "FATIGUE_SCHEME", eFatigueScheme.STD, ManageParameters.ReturnTypes.NumField1)
         ' Standard hours: in any 24 hours at most 12 of work, and 7 of rest in one unbroken block.
         TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         Dim typRule As New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}

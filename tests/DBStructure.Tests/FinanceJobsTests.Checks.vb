@@ -39,7 +39,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub UpdatedSupplierInvoicesAreApprovedReleasedFromHoldAndMarkedPrinted()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddParam(typConnection, "RECORD_LOCK_TYPE", "CRED_INV", eRecordLockType.CreditorInvoice)
         Dim lUpdatedID As Long = SavedSupplierInvoice(typConnection, 4, "CI0001", "SUP-881")
         Dim lEnteredID As Long = SavedSupplierInvoice(typConnection, 4, "CI0002", "SUP-882")
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_CreditorInvoice] SET [InvoiceUpdated] = 1, [PaymentHoldID] = 7 WHERE [ID] = @ID", New Hashtable From {{"@ID", lUpdatedID}}))
@@ -225,8 +224,8 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub DebtorAndCreditorAreSentEachKindOfDocumentByTheirOwnEmailType()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
-        Dim lStatementsID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "STATEMENTS", 2)
+        Dim lInvoicesID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Invoice, ManageParameters.ReturnTypes.NumField1)
+        Dim lStatementsID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.DebtorStatement, ManageParameters.ReturnTypes.NumField1)
         Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
         Dim lAccountsID As Long = AddParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 1)
         Dim lOrdersID As Long = AddParam(typConnection, "EMAIL_TYPE", "ORDERS", 2)
@@ -244,12 +243,12 @@ Partial Public Class FinanceJobsTests
 
         Assert.Equal(lAccountsID, clsDebtor.GetDebtorEmailTypeID(typDebtor.ID, lStatementsID, typConnection))
         Assert.Equal(lOrdersID, clsDebtor.GetDebtorEmailTypeID(typDebtor.ID, lInvoicesID, typConnection))
-        Assert.Equal({"INVOICES", "STATEMENTS"}, clsDebtorCommsDetails.GetDebtorCommsDetails_Grid(typDebtor.ID, typConnection).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("ExportMailingType").ToString()).OrderBy(Function(s) s).ToArray())
+        Assert.Equal({"DEBTORSTATEMENT", "INVOICE"}, clsDebtorCommsDetails.GetDebtorCommsDetails_Grid(typDebtor.ID, typConnection).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("ExportMailingType").ToString()).OrderBy(Function(s) s).ToArray())
         Assert.Equal(lAccountsID, clsCreditor.GetCreditorEmailTypeID(typCreditor.ID, lStatementsID, typConnection))
         Assert.Equal(0L, clsCreditor.GetCreditorEmailTypeID(typCreditor.ID, lInvoicesID, typConnection))
         Assert.Equal(lEmailID, clsCreditorCommsDetails.GetCreditorCommsDetailsForInvoice(" WHERE [CreditorID] = " & typCreditor.ID, typConnection).DeliveryMethodID)
         Assert.Equal(1, clsCreditorCommsDetails.GetCreditorCommsDetails_Dataset(typCreditor.ID, typConnection).Tables(0).Rows.Count)
-        Assert.Equal("STATEMENTS", Assert.Single(clsCreditorCommsDetails.GetCreditorCommsDetails_Grid(typCreditor.ID, typConnection).Tables(0).Rows.Cast(Of DataRow))("ExportMailingType").ToString())
+        Assert.Equal("DEBTORSTATEMENT", Assert.Single(clsCreditorCommsDetails.GetCreditorCommsDetails_Grid(typCreditor.ID, typConnection).Tables(0).Rows.Cast(Of DataRow))("ExportMailingType").ToString())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -5,7 +5,7 @@ Partial Public Class FinanceJobsTests
     Public Sub CreditorsOpenDocumentsAreOfferedForPaymentWithWhatThePaymentAlreadyAllocates()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lCreditorID As Long
         Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lCreditorID)
         Dim hshCreditor As New Hashtable From {{"@Creditor", lCreditorID}, {"@DocType", lInvoiceDocTypeID}}
@@ -18,7 +18,7 @@ Partial Public Class FinanceJobsTests
         Assert.True(clsCreditorPayment.LoadCreditorTxnToGrid(grdGrid, lCreditorID, lPaymentID, #3/31/2026#, typConnection))
         Dim drvDocument As DataRowView = Assert.Single(CType(grdGrid.DataSource, DataView).Cast(Of DataRowView))
         Assert.Equal("Bolt Supplies", drvDocument("Creditor").ToString())
-        Assert.Equal("CINV", drvDocument("DocType").ToString())
+        Assert.Equal("Creditor invoice", drvDocument("DocType").ToString())
         Assert.Equal(typInvoice.ID, CLng(drvDocument("DocRefID")))
         Assert.Equal(110D, CDec(drvDocument("BalanceOutstanding")))
         Assert.Equal(40D, CDec(drvDocument("AmountPaid_Allocated")))

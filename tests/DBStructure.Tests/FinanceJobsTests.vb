@@ -145,7 +145,7 @@ Partial Public Class FinanceJobsTests
     Public Sub PurchaseCreditIsInvoicedToItsCustomerWithItsLinesAndBatches()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", eInvoiceRecordType.Invoice)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "INVOICE_RECORD_TYPE", eInvoiceRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lInvoicedID As Long = clsParamVar.GetClass(typConnection, "PURCHASE_CREDIT_FIN_STATUS", ManageParameters.ReturnTypes.Code, "INV").ID
         Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "PCR").ID
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores"}
@@ -187,10 +187,9 @@ Partial Public Class FinanceJobsTests
     Public Sub SalesOrderIsInvoicedUnderThePreviouslyReservedProFormaNumber()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", eInvoiceRecordType.Invoice)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "INVOICE_RECORD_TYPE", eInvoiceRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lInvoicedID As Long = AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "INVOICED", eSalesOrdFinancialStatus.Invoiced)
         AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
-        AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Entered", eSalesOrdPhysicalStatus.Entered)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         ' Five cartons (of 12) of product WIDGET at 2.50 for customer 12, from warehouse 4's stock.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code]) VALUES ('WIDGET')"))

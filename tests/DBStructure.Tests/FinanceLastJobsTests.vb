@@ -127,7 +127,7 @@ Public Class FinanceLastJobsTests
         ' The receipts' number series is added after the invoice's was read, so the process's list is read again, as a setup screen does.
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         clsParamVar.Reset(typConnection, "AUTO_NUMBER")
-        Dim lUnallocatedCashID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNCASH", eDocumentReferenceType.UnAllocatedCash)
+        Dim lUnallocatedCashID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.UnAllocatedCash, ManageParameters.ReturnTypes.NumField1)
         Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
         ' A deposit of 50.00 received against the pro-forma, still unallocated in the debtor's ledger.
         Dim lDepositID As Long = AddRow(typConnection, "FMS_CashReceiptsHeader", "[ReceiptNo], [ReceiptDate], [CustomerID], [BankAccountID], [TotalAmount], [GLPeriodID], [StatusID], [ProFormaInvoiceID]",
@@ -160,8 +160,8 @@ Public Class FinanceLastJobsTests
         ' The parameters in the order ReceivablesTests adds them: clsCashReceipt keeps their IDs for the process.
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
+        Dim lReceiptDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.NumField1)
         AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Const lPeriodID As Long = 3
         Dim lDebtorID As Long
@@ -208,7 +208,7 @@ Public Class FinanceLastJobsTests
         Dim typPayment As cls_FMS_PromptPayment = PromptPaymentTests.NewPayment(typConnection, lChequeID)
         typPayment.StatusID = lEnteredID
         typPayment.Lines(0).BASCategoryID = lGSTID
-        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "PPAY", eDocumentReferenceType.PromptPayment)
+        Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.PromptPayment, ManageParameters.ReturnTypes.NumField1)
         AddParam(typConnection, "ICS_SYSTEM_MODULE", "WTAX", ICS_Enums.enumICSModules.WithholdingTax, 1)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.WithholdingTax, typConnection, True))
@@ -238,8 +238,8 @@ Public Class FinanceLastJobsTests
             ' The parameters in the order DistributionTests adds them: clsCreditorPayment keeps their IDs for the process.
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
-            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
-            Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
+            Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
+            Dim lPaymentDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Payment, ManageParameters.ReturnTypes.NumField1)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
             Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
             AddParam(typConnection, "JOURNAL_TYPE", "MASS", eJournalType.Mass_Transactions_Journal)

@@ -21,7 +21,7 @@ Public Class FinanceLaterJobsTests
         Dim typPayment As cls_FMS_PromptPayment = PromptPaymentTests.NewPayment(typConnection, lFirstChequeID)
         typPayment.StatusID = lEnteredID
         typPayment.Lines(0).BASCategoryID = lGSTID
-        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "PPAY", eDocumentReferenceType.PromptPayment)
+        Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.PromptPayment, ManageParameters.ReturnTypes.NumField1)
         Dim typCheque As New cls_ChequeRegister With {.ChequeNo = "000101", .BankAccountID = typPayment.BankAccountID, .StatusID = clsChequeStatusVar.GetValue(eChequeStatus.Available, typConnection)}
         Assert.True(clsCheque.InsertCheque(typCheque, typConnection))
         Dim lSecondChequeID As Long = typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_ChequeRegister]").Rows(0)(0)
@@ -100,7 +100,7 @@ Public Class FinanceLaterJobsTests
     <Fact>
     Public Sub DebtorsOpenDocumentsAreOfferedForReceiptAtTheirBalanceOnTheDateWithItsBranchesOnRequest()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lInvoiceTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lParentID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName]", "D001", "Acme Stores")
         Dim lBranchID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName], [ParentID]", "D002", "Acme North", lParentID)
         Dim lInvoiceID As Long = AddRow(typConnection, "FMS_InvoiceHeader", "[InvoiceNo], [TextField13]", "IN0001", "PO 77")
@@ -186,7 +186,7 @@ Public Class FinanceLaterJobsTests
 
         Dim dtvLines As DataView = clsBankReconciliation.GetCreditReconciliationDataview(#3/15/2026#, lCardID, typConnection)
         Assert.Equal({"CI1", "CA1", "CP0001"}, dtvLines.Cast(Of DataRowView).Select(Function(r) CStr(r("Reference"))).ToArray())
-        Assert.Equal({"Creditor_Invoice", "Creditor_AdjustmentNote"}, dtvLines.Cast(Of DataRowView).Take(2).Select(Function(r) CStr(r("TxnType"))).ToArray())
+        Assert.Equal({"8", "10"}, dtvLines.Cast(Of DataRowView).Take(2).Select(Function(r) CStr(r("TxnType"))).ToArray())
         Assert.Equal({dicTypes(eDocumentReferenceType.Creditor_Invoice), dicTypes(eDocumentReferenceType.Creditor_AdjustmentNote), dicTypes(eDocumentReferenceType.Creditor_Payment)}, dtvLines.Cast(Of DataRowView).Select(Function(r) CLng(r("ReferenceTypeID"))).ToArray())
         Assert.Equal({120D, 20D, 0D}, dtvLines.Cast(Of DataRowView).Select(Function(r) CDec(r("Withdrawal"))).ToArray())
         Assert.Equal(100D, CDec(dtvLines(2)("Deposit")))
@@ -467,7 +467,6 @@ Public Class FinanceLaterJobsTests
         Dim lYearID As Long
         Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
         AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
         Dim lDebtorID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName], [CurrentBalance]", "D001", "Acme Stores", 0)
         Dim lEnteredID As Long = clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection)
         Const sColumns As String = "[JournalNo], [DebtorID], [Amount], [JournalDate], [DueDate], [StatusID], [ExchangeRate]"
@@ -531,7 +530,7 @@ Public Class FinanceLaterJobsTests
             Dim lYearID As Long
             Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
-            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
             Dim lVATID As Long = AddParam(typConnection, "TAX", "VAT7", 7)
             AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAITAX", ICS_Enums.enumICSModules.Thai_Tax, 1)
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Thai_Tax, typConnection, True))

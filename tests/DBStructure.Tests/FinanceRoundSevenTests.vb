@@ -44,7 +44,7 @@ Public Class FinanceRoundSevenTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetRemittanceFormats()
         Dim lCreditorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('S001', 'Pallet Co', 1)")
-        Dim lInvoiceTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
         TransportLastJobsTests.Add(typConnection, "INSERT INTO [CompanyInfo] ([Name]) VALUES ('Acme Freight')")
         For Each sFormat As String() In {New String() {"CHEQUE_HEADER", "%CompanyName%,%CreditorCode%,%CreditorName%,%PaymentDate%,%ChequeNo%"}, New String() {"DETAIL", "%TypeDesc%,%DocumentNo%,%ReferenceNo%,%Amount%"}}
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4]) VALUES ('REMITTANCE_EXPORT_FORMAT', @p0, @p0, @p1)", sFormat(0), sFormat(1))
@@ -59,7 +59,7 @@ Public Class FinanceRoundSevenTests
                                                                 Return True
                                                             End Function, sFile)
 
-            Assert.Equal({"Acme Freight,S001,Pallet Co," & typConnection.mlpProcessor.FormatDate(#3/20/2026#, "DATE_Medium") & ",EFT 9", "CINV,CI0001,SUP-881," & typConnection.mlpProcessor.FormatNumber(60, "Currency"), ""},
+            Assert.Equal({"Acme Freight,S001,Pallet Co," & typConnection.mlpProcessor.FormatDate(#3/20/2026#, "DATE_Medium") & ",EFT 9", "Creditor invoice,CI0001,SUP-881," & typConnection.mlpProcessor.FormatNumber(60, "Currency"), ""},
                          IO.File.ReadAllLines(sFile, Text.Encoding.Unicode))
         Finally
             IO.Directory.Delete(IO.Path.GetDirectoryName(sFile), True)
@@ -97,7 +97,7 @@ Public Class FinanceRoundSevenTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetRemittanceFormats()
         Dim lCreditorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('S001', 'Pallet Co', 1)")
-        Dim lInvoiceTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
         TransportLastJobsTests.Add(typConnection, "INSERT INTO [CompanyInfo] ([Name]) VALUES ('Acme Freight')")
         For Each sFormat As String() In {New String() {"CHEQUE_HEADER", "%CreditorCode%,%ChequeNo%"}, New String() {"DETAIL", "%DocumentNo%,%Amount%"}}
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4]) VALUES ('REMITTANCE_EXPORT_FORMAT', @p0, @p0, @p1)", sFormat(0), sFormat(1))

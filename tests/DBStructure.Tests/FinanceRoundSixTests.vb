@@ -186,14 +186,13 @@ Public Class FinanceRoundSixTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lReceiptTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Dim lDiscountTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "DISCOUNT", eDebtorTransactionRecordType.Settlement_Discount)
         Dim lAdjustmentTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "ADJUSTMENT", eDebtorTransactionRecordType.Adjustment)
-        Dim lUnallocatedCashID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNCASH", eDocumentReferenceType.UnAllocatedCash)
-        Dim lUnallocatedDiscountID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNDISC", eDocumentReferenceType.UnAllocatedDiscount)
-        Dim lUnallocatedAdjustmentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNADJ", eDocumentReferenceType.DebtorUnallocatedAdjustment)
+        Dim lUnallocatedCashID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.UnAllocatedCash, ManageParameters.ReturnTypes.NumField1)
+        Dim lUnallocatedDiscountID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.UnAllocatedDiscount, ManageParameters.ReturnTypes.NumField1)
+        Dim lUnallocatedAdjustmentID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.DebtorUnallocatedAdjustment, ManageParameters.ReturnTypes.NumField1)
         Const lPeriodID As Long = 3
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
@@ -314,12 +313,11 @@ Public Class FinanceRoundSixTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lPaymentTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
         Dim lAdjustmentTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "ADJUSTMENT", eCreditorTransactionRecordType.Adjustments)
-        Dim lUnallocatedPaymentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNPAY", eDocumentReferenceType.UnAllocated_Payment)
-        Dim lUnallocatedAdjustmentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNADJ", eDocumentReferenceType.CreditorUnallocatedAdjustment)
+        Dim lUnallocatedPaymentID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.UnAllocated_Payment, ManageParameters.ReturnTypes.NumField1)
+        Dim lUnallocatedAdjustmentID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.CreditorUnallocatedAdjustment, ManageParameters.ReturnTypes.NumField1)
         Const lPeriodID As Long = 3
         Dim lCreditorID As Long
         Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
@@ -371,7 +369,7 @@ Public Class FinanceRoundSixTests
     Public Sub PaymentsLinesAreReadWithTheInvoiceEachPaysAndItsFirstPosting()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lCreditorID As Long
         Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lCreditorID)
         ' Payment 5 pays 60.00 of the invoice; payment 6 pays something else.
@@ -393,8 +391,7 @@ Public Class FinanceRoundSixTests
     Public Sub ServiceChargeReadyForInvoiceBecomesADetailedPreInvoiceOfItsOwn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The parameters in the order PreInvoiceTests adds them: clsWMS_Variables keeps their IDs for the process.
-        Dim lReadyID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "READY", 3)
-        AddParam(typConnection, "SERVICE_CHARGE_STATUS", "PREINV", 4)
+        Dim lReadyID As Long = clsParamVar.GetID(typConnection, "SERVICE_CHARGE_STATUS", 3, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('TRANSLATIONS', 'Extra Charge', 'Extra Charge')"))
         Dim lUOMID As Long = AddParam(typConnection, "UOM", "PLT", 0)
         Dim lHandlingID As Long = AddParam(typConnection, "SERVICE_CHARGE_TYPE", "HANDLING", 0)
@@ -479,7 +476,7 @@ Public Class FinanceRoundSixTests
     <Fact>
     Public Sub CustomerAndSupplierScreensShowWhichDocumentsGoByWhichMethod()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
-        Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
+        Dim lInvoicesID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
         Dim lAccountsID As Long = AddParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 1)
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}
@@ -498,7 +495,7 @@ Public Class FinanceRoundSixTests
 
         For Each grdGrid As ICSGrid.StdGrid In {grdDebtor, grdCreditor}
             Assert.Equal(1, grdGrid.Rows_Count)
-            Assert.Equal("INVOICES", grdGrid.Item(0, grdGrid.ColIndex("ExportMailingType")).ToString())
+            Assert.Equal("INVOICE", grdGrid.Item(0, grdGrid.ColIndex("ExportMailingType")).ToString())
             Assert.Equal(lEmailID, CLng(grdGrid.Item(0, grdGrid.ColIndex("DeliveryMethodID"))))
         Next
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())

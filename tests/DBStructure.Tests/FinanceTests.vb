@@ -111,7 +111,7 @@ Public Class FinanceTests
         Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
         AddPeriod(typConnection, "202603", #3/1/2026#, #3/31/2026#, lOpenID)
         Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
-        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "JNL", eDocumentReferenceType.Journal)
+        Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Journal, ManageParameters.ReturnTypes.NumField1)
         Dim lEnteredID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
         AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
         AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
@@ -192,7 +192,7 @@ Public Class FinanceTests
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
         Dim lSalesID As Long = LedgerTests.AddGLAccount(typConnection, "4000")
         Dim lExpenseID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
-        Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
+        Dim lInvoicesID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}
         typDebtor.DebtorGLAccounts = {New cls_DebtorGLAccount With {.GLAccountID = lSalesID, .GLLocationID = lLocationID}}

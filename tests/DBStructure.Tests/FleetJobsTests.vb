@@ -145,13 +145,12 @@ Public Class FleetJobsTests
         ' The lists are kept for the process from the first database that read them.
         ForgetCachedLists()
         Try
-            Dim lBreachID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "MAXWORK", eFatigueReason.OverMaxWorkHours)
-            Dim lNightRestID As Long = TestDatabase.AddParam(typConnection, "TRIP_PLAN_BREAK_TYPE", "NIGHT", eTripPlanBreakType.NightRest)
-            Dim lAvailableID As Long = TestDatabase.AddParam(typConnection, "VEHICLE_STATUS", "AVAIL", eFleetStatus.Available)
-            Dim lFinalisedID As Long = TestDatabase.AddParam(typConnection, "WORK_DIARY_STATUS", "FINAL", eWorkDiaryStatus.Finalised)
-            TestDatabase.AddParam(typConnection, "WELNEVIK_REGISTER_STATUS", "CREATED", eWELNEVIKRegisterStatus.Created)
+            Dim lBreachID As Long = clsParamVar.GetID(typConnection, "FATIGUE_REASON", eFatigueReason.OverMaxWorkHours, ManageParameters.ReturnTypes.NumField1)
+            Dim lNightRestID As Long = clsParamVar.GetID(typConnection, "TRIP_PLAN_BREAK_TYPE", eTripPlanBreakType.NightRest, ManageParameters.ReturnTypes.NumField1)
+            Dim lAvailableID As Long = clsParamVar.GetID(typConnection, "VEHICLE_STATUS", eFleetStatus.Available, ManageParameters.ReturnTypes.NumField1)
+            Dim lFinalisedID As Long = clsParamVar.GetID(typConnection, "WORK_DIARY_STATUS", eWorkDiaryStatus.Finalised, ManageParameters.ReturnTypes.NumField1)
 
-            Assert.Equal("MAXWORK", clsFatigueReasonVar.GetValue(eFatigueReason.OverMaxWorkHours, typConnection, ManageParameters.ReturnTypes.Code))
+            Assert.Equal("OVERMAXWORKHOURS", clsFatigueReasonVar.GetValue(eFatigueReason.OverMaxWorkHours, typConnection, ManageParameters.ReturnTypes.Code))
             Assert.Equal(eFatigueReason.OverMaxWorkHours, clsFatigueReasonVar.GetEnumValue(lBreachID, typConnection))
             Assert.Equal(CStr(lNightRestID), clsTripPlanBreakTypeVar.GetValue(eTripPlanBreakType.NightRest, typConnection, ManageParameters.ReturnTypes.ID))
             Assert.Equal(eTripPlanBreakType.NightRest, clsTripPlanBreakTypeVar.GetEnumValue(lNightRestID, typConnection))
@@ -160,7 +159,7 @@ Public Class FleetJobsTests
             Assert.Equal(eWorkDiaryStatus.Finalised, clsWorkDiaryStatusVar.GetEnumValue(lFinalisedID, typConnection))
             Assert.Equal("CREATED", New clsWELNEVIKRegisterStatusVar(typConnection).GetValue(eWELNEVIKRegisterStatus.Created, ManageParameters.ReturnTypes.Code, typConnection))
             ' A status the list lacks gives nothing.
-            Assert.Equal("", clsVehicleStatusVar.GetValue(eFleetStatus.Sold, typConnection))
+            Assert.Equal("", clsVehicleStatusVar.GetValue(CType(5, eFleetStatus), typConnection))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             ForgetCachedLists()

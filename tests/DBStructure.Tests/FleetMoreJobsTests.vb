@@ -73,7 +73,6 @@ Public Class FleetMoreJobsTests
     Public Sub ManifestsOdometerIsKeptAsOneReadingOfItsVehicle()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' Reading types keep their number in NumField1; 4 is a manifest's reading.
-        TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANIFEST", 4)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T01', 'ABC123')"))
         Dim lFleetID As Long = typConnection.dbcConnector.Identity
         Dim typManifest As New cls_TMS_Manifest With {.ID = 77, .FleetID = lFleetID, .EstStartDateTime = #3/1/2027 6:00:00 AM#, .StartOdometer = 50000}
@@ -103,8 +102,7 @@ Public Class FleetMoreJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "FLEET", "Fleet", "FleetNo", "T")
         TestDatabase.AddAutoNumber(typConnection, "FUEL_TRANSACTION", "TMS_FuelTransaction", "TransNumber", "F")
-        Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
-        TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "FUEL", 3)
+        Dim lManualID As Long = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", eOdomReadingType.OdometerInstall, ManageParameters.ReturnTypes.NumField1)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
         Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "ENTERED", 1)
@@ -207,9 +205,9 @@ Public Class FleetMoreJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lDriverID As Long
         Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
-        Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
-        Dim lReasonID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "Over maximum work hours", eFatigueReason.OverMaxWorkHours)
-        Dim lDestinationID As Long = TestDatabase.AddParam(typConnection, "TRIP_PLAN_BREAK_TYPE", "Destination", eTripPlanBreakType.Destination)
+        Dim lStandardID As Long = clsParamVar.GetID(typConnection, "FATIGUE_SCHEME", eFatigueScheme.STD, ManageParameters.ReturnTypes.NumField1)
+        Dim lReasonID As Long = clsParamVar.GetID(typConnection, "FATIGUE_REASON", eFatigueReason.OverMaxWorkHours, ManageParameters.ReturnTypes.NumField1)
+        Dim lDestinationID As Long = clsParamVar.GetID(typConnection, "TRIP_PLAN_BREAK_TYPE", eTripPlanBreakType.Destination, ManageParameters.ReturnTypes.NumField1)
         TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
         ' Fourteen hours' driving from 06:00 to the destination at 20:00, with no break.
@@ -235,7 +233,7 @@ Public Class FleetMoreJobsTests
         Assert.Equal("Yes", dtvLines(0)("ComplyDesc"))
         Assert.Equal("", dtvLines(0)("ReasonDesc"))
         Assert.Equal("No", dtvLines(1)("ComplyDesc"))
-        Assert.Equal("Over maximum work hours", dtvLines(1)("ReasonDesc"))
+        Assert.Equal("Over max work hours", dtvLines(1)("ReasonDesc"))
         Assert.Equal(24D, dtvLines(1)("TimePeriod"))
         Assert.Equal("Destination", dtvLines(1)("BreakTypeDesc"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())

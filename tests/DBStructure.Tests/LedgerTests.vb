@@ -37,7 +37,6 @@ Public Class LedgerTests
         lLocationID = AddLocation(typConnection, "HO")
         lExpenseID = AddGLAccount(typConnection, "6100")
         lAccruedID = AddGLAccount(typConnection, "2200")
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "JNL", eDocumentReferenceType.Journal)
         AddParam(typConnection, "JOURNAL_TYPE", "TAX", eJournalType.TaxJournal)
         Dim lGeneralID As Long = AddParam(typConnection, "JOURNAL_TYPE", "GEN", eJournalType.GeneralJournal)
         AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)

@@ -30,8 +30,6 @@ Public Class LookupByIDJobsTests
         Try
             LedgerTests.AddOpenMarch(typConnection)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "LOAD", eCreditorTransactionRecordType.InitialLoading)
-            AddParam(typConnection, "DOCUMENT_REF_TYPE", "CLOAD", eDocumentReferenceType.Creditor_InitialLoading)
-            AddParam(typConnection, "RECORD_LOCK_TYPE", "CREDITOR", eRecordLockType.Creditor)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('C001', 'Bolt Supplies', 1)"))
             Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
             Dim typLoads() As cls_FMS_CreditorInitialLoad = {New cls_FMS_CreditorInitialLoad With {.CreditorID = lCreditorID, .Reference = "INV-1", .Description = "Old invoice", .TranDate = #3/2/2026#, .DueDate = #4/1/2026#, .Amount = 300}}
@@ -89,9 +87,6 @@ Public Class LookupByIDJobsTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
                                                        New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}))
         TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER", "CustomerOrder", "OrderNo", "CO")
-        For Each eStatus As eCustOrdPhysicalStatus In {eCustOrdPhysicalStatus.Entered, eCustOrdPhysicalStatus.PartPicked, eCustOrdPhysicalStatus.Picked}
-            AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eStatus.ToString(), CInt(eStatus))
-        Next
         Dim lBoltID As Long = MfgJobTests.SeedProduct(typConnection, "BOLT")
         Dim typOrder As New cls_CustomerOrder With {.OrderDate = New Date(2026, 7, 1), .PrincipalID = 3, .CustomerID = 12, .WarehouseID = 4,
                                                     .OperationalStatusID = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1, False),

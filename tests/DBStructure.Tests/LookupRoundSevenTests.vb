@@ -56,7 +56,6 @@ Public Class LookupRoundSevenTests
         Dim bPicked As Boolean
         Assert.True(clsSalesOrderAutoDespatch.DespatchSalesOrder(typOrder.ID, True, typConnection, bPicked), typConnection.chlHandler.GetMessageHistory())
         ' The reversal reads the statuses by their Value (as PURCHASE_ORDER_STATUS's rows hold it).
-        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [Value] = [NumField1] WHERE [Param] = 'SALES_ORDER_PHYSICAL_STATUS'"))
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [PurchaseOrder] SET [StatusID] = (SELECT [ID] FROM [Param] WHERE [Param] = 'PURCHASE_ORDER_STATUS' AND [Code] = 'REC')"))
         clsParamVar.Reset(typConnection, "SALES_ORDER_PHYSICAL_STATUS")
         clsParamVar.Reset(typConnection, "PURCHASE_ORDER_STATUS")

@@ -18,9 +18,7 @@ Public Class MailMergeTests
     ''' MERGEFIELD each of sFields, then merges it for the document as the builders do.
     ''' </summary>
     Private Shared Function Merge(typConnection As clsConnectionVars, sFolder As String, eType As EnumEmailAndExportType, sStatement As String, lReferenceID As Long, ParamArray sFields As String()) As String
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', @Code, @Code, @Enum, @Statement)",
-                                                       New Hashtable From {{"@Code", eType.ToString.ToUpper}, {"@Enum", CInt(eType)}, {"@Statement", sStatement}}))
-        Dim lMailTypeID As Long = typConnection.dbcConnector.Identity
+        Dim lMailTypeID As Long = EmailJobsTests.MailingType(typConnection, eType, sStatement)
         ' The parameter lists are read once and kept; a list changed since is read again, as after editing it.
         clsParamVar.Reset(typConnection, "EXPORT_MAILING_TYPE")
         Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = eType.ToString, .TemplateForID = lMailTypeID, .Sender = "office@example.test",

@@ -17,7 +17,7 @@ Public Class ManifestPrintTests
         Dim lRoute As Long = Ids("INSERT INTO [RouteHeader] ([Code]) VALUES ('HUME')")
         Dim lDriver As Long = Ids("INSERT INTO [TMS_Driver] ([Name]) VALUES ('Bob Ray')"), lFleet As Long = Ids("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T12', 'XYZ123')")
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered], [EstStartDateTime], [EstFinishDateTime], [FromDepotID], [ToDepotID], [RouteCodeID], [DriverID], [FleetID], [StatusID]) VALUES ('M100', '2026-08-03', '2026-08-03T06:00:00', '2026-08-03T18:00:00', @From, @To, @Route, @Driver, @Fleet, @Status)",
-                                New Hashtable From {{"@From", lFrom}, {"@To", lTo}, {"@Route", lRoute}, {"@Driver", lDriver}, {"@Fleet", lFleet}, {"@Status", TestDatabase.AddParam(typConnection, "MANIFEST_STATUS", "INTRANSIT", e_ManifestStatus.InTransit)}}))
+                                New Hashtable From {{"@From", lFrom}, {"@To", lTo}, {"@Route", lRoute}, {"@Driver", lDriver}, {"@Fleet", lFleet}, {"@Status", clsParamVar.GetID(typConnection, "MANIFEST_STATUS", e_ManifestStatus.InTransit, ManageParameters.ReturnTypes.NumField1)}}))
         Dim lManifestID As Long = dbc.Identity
         lConsignmentID = Ids("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [SenderName], [ReceiverName], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN100', '', 'Acme Foods', 'Corner Store', '', '', '', '', '')")
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (@M, @C)", New Hashtable From {{"@M", lManifestID}, {"@C", lConsignmentID}}))

@@ -17,13 +17,13 @@ Public Class ManufacturingJobsTests
         Try
             ' The master batch statuses are the schema's own rows.
             Dim lScheduledID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Param] WHERE [Param] = 'MASTER_BATCH_STATUS' AND [Code] = 'SCHEDULED'").Tables(0).Rows(0)(0))
-            Dim lCommentID As Long = TestDatabase.AddParam(typConnection, "ROUTING_OPERATION_TYPE", "COMMENT", eRoutingOperationType.FreeComment)
+            Dim lCommentID As Long = clsParamVar.GetID(typConnection, "ROUTING_OPERATION_TYPE", eRoutingOperationType.FreeComment, ManageParameters.ReturnTypes.NumField1)
             Dim lColumnID As Long = TestDatabase.AddParam(typConnection, "MFG_COST_UPDATE_COLUMNS", "NONE", eMFGCostUpdateColumn.Undefined)
 
             Assert.Equal("CANCELLED", clsMasterBatchStatusVar.GetValue(eMasterBatchStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.Code))
             Assert.Equal(CStr(lScheduledID), clsMasterBatchStatusVar.GetValue(eMasterBatchStatus.Scheduled, typConnection, ManageParameters.ReturnTypes.ID))
             Assert.Equal(eMasterBatchStatus.Scheduled, clsMasterBatchStatusVar.GetEnumValue(lScheduledID, typConnection))
-            Assert.Equal("COMMENT", clsRoutingOperationTypeVar.GetValue(eRoutingOperationType.FreeComment, typConnection))
+            Assert.Equal("Free comment", clsRoutingOperationTypeVar.GetValue(eRoutingOperationType.FreeComment, typConnection))
             Assert.Equal(eRoutingOperationType.FreeComment, clsRoutingOperationTypeVar.GetEnumValue(lCommentID, typConnection))
             Assert.Equal(CStr(lColumnID), clsMFGCostUpdateColumVar.GetValue(eMFGCostUpdateColumn.Undefined, typConnection, ManageParameters.ReturnTypes.ID))
             Assert.Equal(eMFGCostUpdateColumn.Undefined, clsMFGCostUpdateColumVar.GetEnumValue(lColumnID, typConnection))
@@ -215,7 +215,7 @@ Public Class ManufacturingJobsTests
     <Fact>
     Public Sub JobIsReadBackWithItsOperations()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(MfgJobTests.SeedProduct(typConnection, "FRAME"), lTube, lScheduledID)
         Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))

@@ -88,7 +88,7 @@ Partial Public Class ManufacturingLaterJobsTests
         Dim lResin As Long
         Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
         Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
-        Dim lCardLockID As Long = TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "BATCH_CARD", 0)
+        Dim lCardLockID As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.FML_BatchCard, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsMasterBatch.CheckChildBatchLocks(clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection), lCardLockID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
 
@@ -144,7 +144,7 @@ Partial Public Class ManufacturingLaterJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
-        Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = FormulaTests.SeedProduct(typConnection, "FRAME"), lTube As Long = FormulaTests.SeedProduct(typConnection, "TUBE")
         Dim lTubeUnitID As Long = CLng(dbc.GetDataSet("SELECT [ID] FROM [ProdAltUOM] WHERE [ProductID] = " & lTube).Tables(0).Rows(0)(0))
         Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, lScheduledID)

@@ -191,8 +191,8 @@ Public Class ManufacturingMoreJobsTests
     <Fact>
     Public Sub ChassisIsInStockOnlyUnderTheInStockStatus()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lInStockID As Long = TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "INSTOCK", eChassisStatus.InStock)
-        Dim lOnOrderID As Long = TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "ONORDER", eChassisStatus.OnOrder)
+        Dim lInStockID As Long = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", eChassisStatus.InStock, ManageParameters.ReturnTypes.NumField1)
+        Dim lOnOrderID As Long = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", eChassisStatus.OnOrder, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsMFGChassis.InsertMFG_Chassis(New cls_MFG_Chassis With {.Code = "CH-001", .Description = "Tandem chassis", .Active = 1, .StatusID = lInStockID}, typConnection))
         Assert.True(clsMFGChassis.InsertMFG_Chassis(New cls_MFG_Chassis With {.Code = "CH-002", .Description = "Single axle", .Active = 1, .StatusID = lOnOrderID}, typConnection))
 
@@ -305,7 +305,7 @@ Public Class ManufacturingMoreJobsTests
     Public Sub GeneratedPickJobIsTheJobsActiveOneAndItsQuantityChangedWithoutIssuing()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
-        Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = MfgJobTests.SeedProduct(typConnection, "FRAME"), lTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, lScheduledID)
         Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))

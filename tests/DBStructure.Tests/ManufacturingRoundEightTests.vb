@@ -8,7 +8,7 @@ Public Class ManufacturingRoundEightTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lFrame, lTube As Long
         Dim typJob As cls_MFG_Job = MfgJobTests.NewReleasedJob(typConnection, lFrame, lTube)
-        typJob.StatusID = MfgJobTests.SeedStatus(typConnection, "FORECAST", ICS_Enums.MFG_JOB_STATUS.Forecast)
+        typJob.StatusID = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Forecast, ManageParameters.ReturnTypes.NumField1)
         Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
         Dim lBlueTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE-BLUE")
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [ProductColourObjectID] = 11, [ProductMaterialID] = 5, [ProductColourID] = CASE WHEN [ID] = @Tube THEN 21 ELSE 22 END, [Active] = 1 WHERE [ID] IN (@Tube, @Blue)",

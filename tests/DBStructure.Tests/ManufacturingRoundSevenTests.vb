@@ -43,9 +43,8 @@ Public Class ManufacturingRoundSevenTests
     Public Sub InvoicedMarineOrderTakesItsChassisWithTheFirstMarineLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        Dim lInStockID As Long = TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "INSTOCK", eChassisStatus.InStock)
-        TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "CONSIGN", eChassisStatus.Consignment)
-        Dim lInvoicedID As Long = TestDatabase.AddParam(typConnection, "CHASSIS_STATUS", "INVOICED", eChassisStatus.Invoice)
+        Dim lInStockID As Long = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", eChassisStatus.InStock, ManageParameters.ReturnTypes.NumField1)
+        Dim lInvoicedID As Long = clsParamVar.GetID(typConnection, "CHASSIS_STATUS", eChassisStatus.Invoice, ManageParameters.ReturnTypes.NumField1)
         ' Boats are of a marine product type (FlagField2).
         Dim lMarine As Long = TestDatabase.AddParam(typConnection, "PRODUCT_TYPE", "MARINE", 0)
         Dim lRope As Long = FormulaTests.SeedProduct(typConnection, "ROPE"), lBoat As Long = FormulaTests.SeedProduct(typConnection, "BOAT")
@@ -178,7 +177,7 @@ Public Class ManufacturingRoundSevenTests
     <Fact>
     Public Sub TimeCardLockOfAWorkCentreShiftIsTheShiftsDayAndNamesIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lLockType As Long = TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "TIMECARD", 189)
+        Dim lLockType As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 189, ManageParameters.ReturnTypes.NumField1)
         Dim sReference As String = ""
 
         Dim typLock As cls_RecordLock = clsFML_BatchCardStaff.GetLockDetails(#1/5/2027 10:00:00 PM#, New cls_MFG_WorkCentre With {.ID = 4, .Code = "MIX1"}, New cls_Shift With {.ID = 2, .Code = "NIGHT"}, typConnection, sReference)

@@ -92,8 +92,8 @@ Partial Public Class ManufacturingRoundSixTests
     Public Sub ScreenPreferencesSetTheTreeDisplayButtonsAndHideTheDrawing()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' Formula trees show descriptions (1) and bill of materials trees codes with descriptions (2).
-        Dim lDescID As Long = TestDatabase.AddParam(typConnection, "DEF_DISPLAY_IN_TREE", "DESC", 1)
-        Dim lBothID As Long = TestDatabase.AddParam(typConnection, "DEF_DISPLAY_IN_TREE", "BOTH", 2)
+        Dim lDescID As Long = clsParamVar.GetID(typConnection, "DEF_DISPLAY_IN_TREE", 1, ManageParameters.ReturnTypes.NumField1)
+        Dim lBothID As Long = clsParamVar.GetID(typConnection, "DEF_DISPLAY_IN_TREE", 2, ManageParameters.ReturnTypes.NumField1)
         clsParamVar.Reset(typConnection, "DEF_DISPLAY_IN_TREE")
         Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "BOM", 0)
         clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")

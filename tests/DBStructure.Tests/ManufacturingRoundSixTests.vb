@@ -357,7 +357,7 @@ Public Class ManufacturingRoundSixTests
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
         TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
         Dim lFrame As Long = MfgJobTests.SeedProduct(typConnection, "FRAME"), lTube As Long = MfgJobTests.SeedProduct(typConnection, "TUBE")
-        Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled))
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, lTube, clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1))
         Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
         ' Tubes come in boxes of 4; 10 boxes are to be picked.
         Dim lBox As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "BOX", 0)

@@ -9,13 +9,6 @@ Public Class MfgJobTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>Adds an MFG_JOB_STATUS row with NumField1 holding the status; returns its ID.</summary>
-    Friend Shared Function SeedStatus(typConnection As clsConnectionVars, sCode As String, iValue As Integer) As Long
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('MFG_JOB_STATUS', @Code, @Code, @Value, 1)",
-                                                       New Hashtable From {{"@Code", sCode}, {"@Value", iValue}}))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
     ''' <summary>A scheduled job for 10 of the product, with one process (a part) and one operation on it.</summary>
     Friend Shared Function NewJob(lProductID As Long, lPartID As Long, lStatusID As Long) As cls_MFG_Job
         Dim typJob As New cls_MFG_Job With {.JobNumber = "JOB-1", .ProductID = lProductID, .Quantity = 10, .OriginalQuantity = 10, .OutstandingQuantity = 10, .StatusID = lStatusID,
@@ -28,7 +21,7 @@ Public Class MfgJobTests
     <Fact>
     Public Sub InsertedJobIsSavedWithItsProcessesAndOperations()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
@@ -56,7 +49,7 @@ Public Class MfgJobTests
 
     ''' <summary>A released job for 10 of the frame: process 0 is the frame itself, process 1 takes 4 tubes a frame. Stock rows for both in warehouse 3.</summary>
     Friend Shared Function NewReleasedJob(typConnection As clsConnectionVars, ByRef lFrame As Long, ByRef lTube As Long) As cls_MFG_Job
-        Dim lReleasedID As Long = SeedStatus(typConnection, "RELEASED", ICS_Enums.MFG_JOB_STATUS.Issued)
+        Dim lReleasedID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Issued, ManageParameters.ReturnTypes.NumField1)
         lFrame = SeedProduct(typConnection, "FRAME")
         lTube = SeedProduct(typConnection, "TUBE")
         For Each lProductID In {lFrame, lTube}
@@ -119,7 +112,7 @@ Public Class MfgJobTests
     <Fact>
     Public Sub SavedJobIsReadBackWithItsScrapCompletionAndVarianceLists()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         ' The job is made from the frame's bill of materials and its routing.
@@ -195,7 +188,7 @@ Public Class MfgJobTests
     Public Sub PickJobOfAnMfgJobIsNumberedAfterItAndReadWithItsLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
@@ -219,7 +212,7 @@ Public Class MfgJobTests
     <Fact>
     Public Sub SavedJobKeepsItsUsedPartsAndVariancesAndReplacesThemOnTheNextSave()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         Dim lSteelTube As Long = SeedProduct(typConnection, "STEELTUBE")
@@ -250,7 +243,7 @@ Public Class MfgJobTests
     <Fact>
     Public Sub OffsiteOperationKeepsItsExternalMovementsAcrossTheSave()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)
@@ -277,7 +270,7 @@ Public Class MfgJobTests
     Public Sub CancelledPickJobOfAnMfgJobReleasesTheBinsItReserved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "MFG_PICK_JOB", "MFG_PickJob", "PickNumber", "P")
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         Dim typJob As cls_MFG_Job = NewJob(lFrame, lTube, lScheduledID)

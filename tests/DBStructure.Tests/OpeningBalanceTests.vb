@@ -6,7 +6,7 @@ Public Class OpeningBalanceTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim lTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "LOAD", eCreditorTransactionRecordType.InitialLoading)
-        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CLOAD", eDocumentReferenceType.Creditor_InitialLoading)
+        Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_InitialLoading, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
         Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
         Dim typLoads() As cls_FMS_CreditorInitialLoad = {
@@ -38,7 +38,6 @@ Public Class OpeningBalanceTests
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "LOAD", eDebtorTransactionRecordType.InitialLoading)
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "DLOAD", eDocumentReferenceType.Debtor_InitialLoading)
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores"}
         Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
         Dim typLoads() As cls_FMS_DebtorInitialLoad = {New cls_FMS_DebtorInitialLoad With {.DebtorID = typDebtor.ID, .Reference = "S-900", .Description = "Old invoice", .TranDate = #3/4/2026#, .DueDate = #4/3/2026#, .Amount = 440}}

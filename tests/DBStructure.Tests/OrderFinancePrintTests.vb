@@ -60,7 +60,7 @@ Public Class OrderFinancePrintTests
     Private Shared Function AddTwoCustomerOrders(typConnection As clsConnectionVars) As List(Of Long)
         CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
-        Dim lStatusID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lStatusID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
         Dim lstOrders As New List(Of Long)
         For i As Integer = 1 To 2
@@ -305,7 +305,7 @@ Public Class OrderFinancePrintTests
     ''' <summary>A customer order bulk slip with one order CO1; returns the slip's ID.</summary>
     Private Shared Function AddBulkSlipWithAnOrder(typConnection As clsConnectionVars) As Long
         TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
-        Dim lEnteredID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lEnteredID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}
         Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection), typConnection.chlHandler.GetMessageHistory())
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [WarehouseID], [PrincipalID], [BulkPickSlipID], [OperationalStatusID]) VALUES ('CO1', '00', 4, 0, @SlipID, @StatusID)",

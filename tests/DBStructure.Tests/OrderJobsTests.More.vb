@@ -6,7 +6,7 @@ Partial Public Class OrderJobsTests
         Dim lCartonID, lEnteredID As Long
         Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
         TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Confirmed", eSalesOrdPhysicalStatus.Confirmed)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         Dim lAcceptedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "Accepted", 7)
         Dim typQuote As cls_SalesOrder = SalesQuoteTests.NewOrder(lCartonID)
@@ -36,8 +36,8 @@ Partial Public Class OrderJobsTests
         CustomerOrderTests.AddStockRow(typConnection)
         Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [ProdAltUOM] SET [Weight] = 2.5, [Volume] = 0.02 WHERE [ID] = @ID", New Hashtable From {{"@ID", lCartonID}}))
-        Dim lEnteredID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
-        Dim lDespatchedID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Despatched)
+        Dim lEnteredID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lDespatchedID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Despatched)
         Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(lEnteredID, lCartonID)
         typOrder.CustomerOrderLines(0).ChargeQuantity = 5
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
@@ -84,7 +84,7 @@ Partial Public Class OrderJobsTests
             PurchasingTests.SeedOrderNumbering(typConnection)
             Dim lProductID As Long
             Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
-            Dim lLastCostID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('COST_UPDATE_METHOD', 'LAST', 'Last cost', @Method)", New Hashtable From {{"@Method", CInt(eCostUpdateMethod.LastCost)}})
+            Dim lLastCostID As Long = clsParamVar.GetID(typConnection, "COST_UPDATE_METHOD", eCostUpdateMethod.LastCost, ManageParameters.ReturnTypes.NumField1)
             ProductTests.AddPreference(typConnection, "INVENTORY_PRICING", "BUY_COST_UPDATE_METHOD", lLastCostID)
             Insert(typConnection, "INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @Date, 2)", New Hashtable From {{"@ProductID", lProductID}, {"@Date", Today.AddDays(-30)}})
             Insert(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (0, @ProductID, 1, 24)", New Hashtable From {{"@ProductID", lProductID}})
@@ -139,7 +139,7 @@ Partial Public Class OrderJobsTests
     Public Sub SalesOrderBelowItsMinimumOrOffItsMultipleIsWarnedOrRefusedByItsStatus()
         Dim lCartonID, lEnteredID As Long
         Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Confirmed", eSalesOrdPhysicalStatus.Confirmed)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
         ' Every customer orders product 31 by at least 6 cartons, in fours.
         Assert.True(clsMinSalesOrder.InsertWMS_MinSalesOrder(New cls_WMS_MinSalesOrder With {.ProductID = 31, .Quantity = 6, .Multiple = 4, .EffectiveFrom = New Date(2026, 1, 1)}, typConnection))
 

@@ -43,8 +43,7 @@ Partial Public Class OrderJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim lDebtorID As Long
@@ -70,8 +69,8 @@ Partial Public Class OrderJobsTests
     <Fact>
     Public Sub GradedReservedQuantityCountsTheGradesBatchesOnOrdersNotYetDespatched()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lAllocatedID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Allocated)
-        Dim lDespatchedID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Despatched)
+        Dim lAllocatedID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Allocated)
+        Dim lDespatchedID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Despatched)
         ' Product 31 of principal 3 in warehouse 4: grade 2 batches of 6 and 4 on an allocated order, 9 of grade 5 on it, 7 on a despatched order.
         For Each objOrder In {New With {.StatusID = lAllocatedID, .GradeID = 2, .Qty = 6D}, New With {.StatusID = lAllocatedID, .GradeID = 2, .Qty = 4D},
                               New With {.StatusID = lAllocatedID, .GradeID = 5, .Qty = 9D}, New With {.StatusID = lDespatchedID, .GradeID = 2, .Qty = 7D}}

@@ -128,7 +128,7 @@ Public Class OrderJobsTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'SHOW_CARRIER_TAB', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
         ' A pallet, of no commodity (NumField8).
         Dim lPalletID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField8]) VALUES ('PACKAGE_TYPE', 'PLT', 'Pallet', 0)", Nothing)
-        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
         typOrder.CustomerOrderShipmentDetails.Add(New cls_CustomerOrderShipmentDetail With {.Qty = 2, .PackageTypeID = lPalletID, .PackageWeight = 120.5D, .TotalWeight = 241D, .Volume = 3.6D})
         typOrder.CustomerOrderShipmentDetails.Add(New cls_CustomerOrderShipmentDetail With {.Qty = 1, .PackageTypeID = lPalletID, .PackageWeight = 30D, .TotalWeight = 30D, .Volume = 0.4D})
         Assert.NotEqual("", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
@@ -242,8 +242,7 @@ Public Class OrderJobsTests
             Assert.Equal(CStr(clsPurchaseOrderTypeVar.GetID("SUNDRY", typConnection)), clsPurchaseOrderTypeVar.GetValue(ePurchaseOrderType.SundryOrder, typConnection))
             Assert.Equal("Stock transfer", clsPurchaseCreditTypeVar.GetValue(ePurchaseOrderType.StockTransfer, typConnection))
 
-            CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
-            Dim lPickedID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Picked)
+            Dim lPickedID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Picked)
             Assert.Equal(lPickedID, clsCustomerOrderPhysicalStatusVariables.GetStatusID(eCustOrdPhysicalStatus.Picked, typConnection))
             Assert.Equal(eCustOrdPhysicalStatus.Picked, clsCustomerOrderPhysicalStatusVariables.GetEnumValue(lPickedID, typConnection))
             Assert.Equal("Picked", clsCustomerOrderPhysicalStatusVariables.GetStatus(lPickedID, ManageParameters.ReturnTypes.Description, typConnection))

@@ -46,8 +46,8 @@ Public Class OrderLastJobsTests
     <Fact>
     Public Sub MadeProductRemovedFromAnOrderCancelsTheManufacturingJobMadeForItsLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lCancelledID As Long = MfgJobTests.SeedStatus(typConnection, "CANCELLED", ICS_Enums.MFG_JOB_STATUS.Cancelled)
-        Dim lScheduledID As Long = MfgJobTests.SeedStatus(typConnection, "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Cancelled, ManageParameters.ReturnTypes.NumField1)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = MfgJobTests.SeedProduct(typConnection, "FRAME")
         Dim typJob As cls_MFG_Job = MfgJobTests.NewJob(lFrame, MfgJobTests.SeedProduct(typConnection, "TUBE"), lScheduledID)
         typJob.SalesOrderLineID = 77

@@ -13,7 +13,7 @@ Public Class OrderRoundSevenTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER_BULK_SLIP", "CustomerOrderBulkSlip", "SlipNumber", "CB")
-        Dim lEnteredID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lEnteredID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}
         Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection), typConnection.chlHandler.GetMessageHistory())
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerReference]) VALUES ('CN0001', 'PO77', 'C9')"))

@@ -43,7 +43,6 @@ Public Class OrderRoundSixTests
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim lOrderID As Long = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5).ID
         ' The status rows hold their number in Value too (as PURCHASE_ORDER_STATUS's do): the pick looks Picked up by it.
-        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [Value] = CAST([NumField1] AS INT) WHERE [Param] = 'SALES_ORDER_PHYSICAL_STATUS'"))
         clsParamVar.Reset(typConnection)
         Dim bSkip As Boolean
 
@@ -414,7 +413,7 @@ Public Class OrderRoundSixTests
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (4, 'A-01', 'Aisle A')"))
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (3, 31, 4, @BinID, 100)", New Hashtable From {{"@BinID", dbc.Identity}}))
         Dim lBatchBinID As Long = dbc.Identity
-        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
         typOrder.CustomerOrderLines(0).QtyShipped = 5
         typOrder.CustomerOrderLines(0).BatchDetailLines.Add(New cls_CustomerOrderBatchDetail With {.ProductID = 31, .ProdWHBatchBinID = lBatchBinID, .QtyOrdered = 5, .QtyShipped = 5})
 

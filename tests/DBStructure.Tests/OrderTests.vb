@@ -7,15 +7,9 @@ Public Class OrderTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>The RECORD_LOCK_TYPE parameter of sales orders (NumField1 holds eRecordLockType).</summary>
-    Private Shared Sub AddSalesOrderLockType(ByVal typConnection As clsConnectionVars)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'SALES_ORDER', 'Sales Order', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.SalesOrder)}}))
-    End Sub
-
     <Fact>
     Public Sub LockedRecordIsHeldUntilUnlocked()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddSalesOrderLockType(typConnection)
         typConnection.chlHandler.UserID = AddUser(typConnection, "anna", "Anna")
 
         Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, 42, typConnection, "SO000042"))
@@ -34,7 +28,6 @@ Public Class OrderTests
     <Fact>
     Public Sub RecordLockedByAnotherUserIsRefusedAndNamesTheHolder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddSalesOrderLockType(typConnection)
         Dim lAnnaID As Long = AddUser(typConnection, "anna", "Anna")
         Dim lBenID As Long = AddUser(typConnection, "ben", "")
         typConnection.chlHandler.UserID = lAnnaID
@@ -56,9 +49,6 @@ Public Class OrderTests
     <Fact>
     Public Sub SalesOrderLockCheckNamesTheOrdersLockedByAnotherUser()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        ' The consignment's lock type beside the sales order's: the check must read the sales order's.
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'CONSIGNMENT', 'Consignment', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.Consignment)}}))
-        AddSalesOrderLockType(typConnection)
         typConnection.chlHandler.UserID = AddUser(typConnection, "anna", "Anna")
         Assert.True(clsRecordLock.LockRecord(eRecordLockType.SalesOrder, 42, typConnection))
 
@@ -84,12 +74,6 @@ Public Class OrderTests
         Return typConnection
     End Function
 
-    ''' <summary>A SALES_ORDER_PHYSICAL_STATUS parameter (NumField1 holds eSalesOrdPhysicalStatus); returns its ID.</summary>
-    Private Shared Function AddSalesOrderStatus(ByVal typConnection As clsConnectionVars, ByVal eStatus As eSalesOrdPhysicalStatus) As Long
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SALES_ORDER_PHYSICAL_STATUS', @Code, @Code, @Status)", New Hashtable From {{"@Code", eStatus.ToString()}, {"@Status", CInt(eStatus)}}))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
     ''' <summary>A sales order header of customer 12; returns its ID.</summary>
     Private Shared Function AddSalesOrder(ByVal typConnection As clsConnectionVars, ByVal sOrderNo As String, ByVal lStatusID As Long) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [OrderDate], [CustomerID], [CustomerReference], [OperationalStatusID], [TotalAmount]) VALUES (@OrderNo, '00', @OrderDate, 12, 'PO-778', @StatusID, 150.5)",
@@ -100,7 +84,7 @@ Public Class OrderTests
     <Fact>
     Public Sub SalesOrderIsFoundByNumberAndItsCustomerReferenceCountsAsUsed()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lEnteredID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         Dim lOrderID As Long = AddSalesOrder(typConnection, "SO000007", lEnteredID)
 
         Dim typRead As cls_SalesOrder = clsSalesOrder.GetSalesOrder(" WHERE [OrderNo] = 'SO000007'", typConnection, True)
@@ -121,8 +105,7 @@ Public Class OrderTests
     <Fact>
     Public Sub ForecastSalesOrderLeavesItsCustomerReferenceFree()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lForecastID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Forecast)
-        AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        Dim lForecastID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Forecast, ManageParameters.ReturnTypes.NumField1)
         AddSalesOrder(typConnection, "SO000008", lForecastID)
 
         Assert.False(clsSalesOrder.IsExist_CustomerReference("PO-778", typConnection, 12))
@@ -132,8 +115,8 @@ Public Class OrderTests
     <Fact>
     Public Sub ForecastSalesOrderIsListedAmongItsCustomersForecasts()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lForecastID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Forecast)
-        Dim lEnteredID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        Dim lForecastID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Forecast, ManageParameters.ReturnTypes.NumField1)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         Dim lForecastOrderID As Long = AddSalesOrder(typConnection, "SO000009", lForecastID)
         AddSalesOrder(typConnection, "SO000010", lEnteredID)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [SalesOrder] SET [WarehouseID] = 3, [DestinationID] = 5", New Hashtable))
@@ -274,7 +257,7 @@ Public Class OrderTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
         Dim lStockID As Long = AddStockRow(typConnection)
-        Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1), AddCartonUOM(typConnection))
         ' The statuses are cached for the process; a new instance reloads them, as after they change.
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
 
@@ -296,8 +279,8 @@ Public Class OrderTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
         Dim lStockID As Long = AddStockRow(typConnection)
-        Dim lForecastID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Forecast)
-        Dim lEnteredID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered)
+        Dim lForecastID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Forecast, ManageParameters.ReturnTypes.NumField1)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         Dim typOrder As cls_SalesOrder = NewSalesOrder(lForecastID, AddCartonUOM(typConnection))
         Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
@@ -323,8 +306,8 @@ Public Class OrderTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
         Dim lStockID As Long = AddStockRow(typConnection)
-        Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
-        Dim lCancelledID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Cancelled)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1), AddCartonUOM(typConnection))
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
         For Each eStatus In {eSalesOrdFinancialStatus.NonInvoiced, eSalesOrdFinancialStatus.Cancelled}
             TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eStatus.ToString(), CInt(eStatus))
         Next
@@ -371,7 +354,7 @@ Public Class OrderTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO", 6, 1)
         AddStockRow(typConnection)
-        Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1), AddCartonUOM(typConnection))
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         Assert.Equal("SO000001", clsSalesOrder.InsertSalesOrder(typOrder, False, False, False, False, typConnection))
 

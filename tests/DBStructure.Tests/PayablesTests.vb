@@ -54,8 +54,8 @@ Public Class PayablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
-        Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
+        Dim lPaymentDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Payment, ManageParameters.ReturnTypes.NumField1)
         Dim lPaymentTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
         Const lPeriodID As Long = 3
         Dim lCreditorID As Long
@@ -116,7 +116,7 @@ Public Class PayablesTests
         Dim lYearID As Long
         Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
         Dim lJournalTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
-        Dim lJournalDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
+        Dim lJournalDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 12, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 0)"))
         Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
         Dim colParameters As New Hashtable From {{"@DebtorID", lDebtorID}, {"@StatusID", clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection)}}
@@ -332,7 +332,7 @@ Public Class PayablesTests
             Dim lYearID As Long
             Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
             Dim lInvoiceTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
-            Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
+            Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
             Dim lCreditorID As Long
             Dim typInvoice As cls_FMS_CreditorInvoice = MerchantInvoice(typConnection, -110, lCreditorID)
 
@@ -366,7 +366,6 @@ Public Class PayablesTests
             Dim lYearID As Long
             OpenMarch2026(typConnection, lYearID)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
-            AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             ' The reversal's update variables read the default tax.
             AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
             Dim lCreditorID As Long
@@ -471,7 +470,6 @@ Public Class PayablesTests
             Dim lYearID As Long
             Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
             AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
-            AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [IsMerchant], [CurrentBalance]) VALUES ('C001', 'Bolt Supplies', 1, 0)"))
             Dim lCreditorID As Long = typConnection.dbcConnector.Identity()

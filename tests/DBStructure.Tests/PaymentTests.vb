@@ -1,10 +1,10 @@
 ''' <summary>Transport payments: drivers' hourly payments and their one-off payments, subcontractors and their payments, on the stand-in database.</summary>
 Public Class PaymentTests
 
-    ''' <summary>The SUBCONTRACTOR_PAYMENT_STATUS rows (NumField1 the status), which driver payments share; returns the Entered status's ID.</summary>
+    ''' <summary>The shipped SUBCONTRACTOR_PAYMENT_STATUS rows (NumField1 the status), which driver payments share; returns the Entered status's ID.</summary>
     Private Shared Function SeedPaymentStatuses(ByVal typConnection As clsConnectionVars, ByRef lCancelledID As Long) As Long
-        lCancelledID = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", "CANCELLED", eSubcontractorPaymentStatus.Cancelled)
-        Return TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", "ENTERED", eSubcontractorPaymentStatus.Entered)
+        lCancelledID = clsParamVar.GetID(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", eSubcontractorPaymentStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
+        Return clsParamVar.GetID(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", eSubcontractorPaymentStatus.Entered, ManageParameters.ReturnTypes.NumField1)
     End Function
 
     <Fact>

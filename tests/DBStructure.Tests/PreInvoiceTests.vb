@@ -32,8 +32,8 @@ Public Class PreInvoiceTests
 
     ''' <summary>The service charge statuses (3 ready for invoice, 4 pre-invoiced), the extra charge translation, a pallet UOM and a handling charge type; loaded for the invoice run.</summary>
     Private Shared Sub AddServiceChargeSetUp(ByVal typConnection As clsConnectionVars, ByRef lReadyID As Long, ByRef lPreInvoicedID As Long)
-        lReadyID = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "READY", 3)
-        lPreInvoicedID = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "PREINV", 4)
+        lReadyID = clsParamVar.GetID(typConnection, "SERVICE_CHARGE_STATUS", e_ServiceChargeStatus.ReadyToInvoice, ManageParameters.ReturnTypes.NumField1)
+        lPreInvoicedID = clsParamVar.GetID(typConnection, "SERVICE_CHARGE_STATUS", e_ServiceChargeStatus.PreInvoice, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('TRANSLATIONS', 'Extra Charge', 'Extra Charge')"))
         AddParam(typConnection, "UOM", "PLT", 0)
         AddParam(typConnection, "SERVICE_CHARGE_TYPE", "HANDLING", 0)
@@ -116,12 +116,11 @@ Public Class PreInvoiceTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lReadyID, lPreInvoicedID As Long
         AddServiceChargeSetUp(typConnection, lReadyID, lPreInvoicedID)
-        Dim lInvoicedID As Long = AddParam(typConnection, "SERVICE_CHARGE_STATUS", "INVOICED", 5)
+        Dim lInvoicedID As Long = clsParamVar.GetID(typConnection, "SERVICE_CHARGE_STATUS", 5, ManageParameters.ReturnTypes.NumField1)
         clsWMS_Variables.Initialise(typConnection)
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "CREDIT_NOTES", "FMS_InvoiceHeader", "InvoiceNo", "CRN")
-        Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", 1)
-        AddParam(typConnection, "INVOICE_RECORD_TYPE", "CRN", 2)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "INVOICE_RECORD_TYPE", 1, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
         ' Warehouse 2 raises the debtors' admin fees (none is priced for this debtor).
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'ADMIN_FEE_WAREHOUSE', 2)"))
@@ -155,9 +154,6 @@ Public Class PreInvoiceTests
     <Fact>
     Public Sub AssetDepreciationIsRecordedWithItsTransactionAndSummedOverTheYears()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        For nType As Integer = 1 To 6
-            AddParam(typConnection, "ASSET_TRANSACTION_TYPE", CStr(nType), nType)
-        Next
         AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         Dim typAsset As New cls_AMS_Asset With {.ProductID = 1, .LocationID = 3, .PurchaseDate = #7/1/2025#, .PurchaseCost = 1200}
         Assert.True(clsAsset.InsertAMS_Asset(typAsset, typConnection))
@@ -184,9 +180,6 @@ Public Class PreInvoiceTests
     <Fact>
     Public Sub BulkDepreciationWritesOffAStraightLineAssetByTheDaysOfThePeriod()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        For nType As Integer = 1 To 6
-            AddParam(typConnection, "ASSET_TRANSACTION_TYPE", CStr(nType), nType)
-        Next
         AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         Dim typPeriod As New cls_FMS_GL_Calendar With {.GLPeriod = "202601", .PeriodStartDate = #1/1/2026#, .PeriodEndDate = #1/31/2026#, .PeriodName = "January", .PeriodShortName = "Jan"}
         Assert.True(clsGL_Year.InsertFMS_GL_Year(New cls_FMS_GL_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #12/31/2026#, .NoOfPeriods = 12}, typConnection))

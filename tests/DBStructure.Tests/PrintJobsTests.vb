@@ -45,7 +45,7 @@ Public Class PrintJobsTests
     ''' <summary>Cash receipt RC0001 of debtor D007 (Acme Stores), paid by EFT, with one line against invoice INV0001; returns the receipt's ID.</summary>
     Friend Shared Function SeedCashReceipt(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Dim lInvoiceDocTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lPaymentTypeID As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "EFT", ePaymentType.EFT_Manual)
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
         Dim lDebtorID As Long = dbc.Identity
@@ -216,7 +216,7 @@ Public Class PrintJobsTests
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         TestDatabase.AddAutoNumber(typConnection, "PALLET_LOAD", "WMS_PalletLoad", "LoadNo", "PL")
-        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "PALLET_LOAD_STATUS", "ENTERED", 1)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", 1, ManageParameters.ReturnTypes.NumField1)
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D012', 'Harbour Traders')"))
         Dim lDebtorID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo]) VALUES ('P-77')"))
@@ -246,7 +246,7 @@ Public Class PrintJobsTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim dicStatus As New Dictionary(Of Integer, Long)
         For Each iStatus As Integer In {3, 4, 5, 6}
-            dicStatus(iStatus) = TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", "S" & iStatus, iStatus)
+            dicStatus(iStatus) = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", iStatus, ManageParameters.ReturnTypes.NumField1)
         Next
         Dim AddOrder = Function(iStatus As Integer, lSlipID As Long) As Long
                            Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrder] ([OperationalStatusID], [BulkPickSlipID], [WarehouseID]) VALUES (@Status, @Slip, 2)", New Hashtable From {{"@Status", dicStatus(iStatus)}, {"@Slip", lSlipID}}))
@@ -310,11 +310,10 @@ Public Class PrintJobsTests
         Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
         Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = sFolder}, typConnection))
         ' The mailing types: the debtor's statement, whose template the receipts share, and the invoice, whose name the templates need.
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'DEBTOR_STATEMENT', 'Statement', 'Statement', @Statement, 'MAILMERGE_DEBTOR_STATEMENT')",
-                                New Hashtable From {{"@Statement", EnumEmailAndExportType.DebtorStatement}}))
-        Dim lMailTypeID As Long = dbc.Identity
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', 'Invoice', @Invoice, 'MAILMERGE_INVOICE')",
-                                New Hashtable From {{"@Invoice", EnumEmailAndExportType.Invoice}}))
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [Value] = CASE [NumField1] WHEN @Statement THEN 'Statement' ELSE 'Invoice' END WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] IN (@Statement, @Invoice)",
+                                New Hashtable From {{"@Statement", EnumEmailAndExportType.DebtorStatement}, {"@Invoice", EnumEmailAndExportType.Invoice}}))
+        Dim lMailTypeID As Long = EmailJobsTests.MailingType(typConnection, EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT")
+        EmailJobsTests.MailingType(typConnection, EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE")
         Dim lAccountsID As Long = TestDatabase.AddParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 0)
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
         Dim lDebtorID As Long = dbc.Identity
@@ -339,7 +338,7 @@ Public Class PrintJobsTests
     Public Sub ACashReceiptsLinesRunOnToANewPageUnderTheHeaderWithTheirPageNumbers()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Dim lInvoiceDocTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
         Dim lDebtorID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [TotalAmount]) VALUES ('RC0001', '', '', '2026-03-15', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))

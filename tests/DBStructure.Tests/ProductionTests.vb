@@ -279,8 +279,7 @@ Public Class ProductionTests
         Dim lResin As Long = SeedProduct(typConnection, "RESIN")
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lResin}}))
         ' Paint is made in litres and goes on pallets of 100, the pallet being the unit of the master unit type; three package numbers are free.
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('UOM_TYPE', 'MASTER', 'Master', 1)"))
-        Dim lMasterTypeID As Long = dbc.Identity
+        Dim lMasterTypeID As Long = clsParamVar.GetID(typConnection, "UOM_TYPE", eUOMType.Pallet, ManageParameters.ReturnTypes.NumField1)
         Dim lUnits(1) As Long
         For i As Integer = 0 To 1
             Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('UNIT_OF_MEASURE', @Code, @Code, @TypeID)", New Hashtable From {{"@Code", {"L", "PLT"}(i)}, {"@TypeID", {0L, lMasterTypeID}(i)}}))
@@ -319,9 +318,7 @@ Public Class ProductionTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim lEnteredID As Long = SeedBatchCardSetup(typConnection)
         TestDatabase.AddAutoNumber(typConnection, "BATCH_PICK_JOB", "FML_BatchPickJob", "PickNumber", "P")
-        For Each eStatus As eBatchPickJobStatus In {eBatchPickJobStatus.PickGenerated, eBatchPickJobStatus.Issued}
-            Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('BATCH_PICK_JOB_STATUS', @Code, @Code, @Value, @Value)", New Hashtable From {{"@Code", eStatus.ToString}, {"@Value", CInt(eStatus)}}))
-        Next
+
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
         lResin = SeedProduct(typConnection, "RESIN")
         ReDim lBins(1)

@@ -66,7 +66,7 @@ Public Class PromptPaymentTests
         AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
         Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
         AddParam(typConnection, "JOURNAL_TYPE", "PPAY", 17)
-        Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "PPAY", 16)
+        Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 16, ManageParameters.ReturnTypes.NumField1)
         Dim lChequeID As Long
         Dim typPayment As cls_FMS_PromptPayment = NewPayment(typConnection, lChequeID)
         typPayment.StatusID = lEnteredID

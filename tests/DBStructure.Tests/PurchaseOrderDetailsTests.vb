@@ -215,7 +215,7 @@ Public Class PurchaseOrderDetailsTests
             Dim lProductID As Long
             Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
             ' Costs are averaged on receipt (INVENTORY_PRICING's BUY_COST_UPDATE_METHOD).
-            Dim lAverageID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('COST_UPDATE_METHOD', 'AVG', 'Average', @Method)", New Hashtable From {{"@Method", CInt(eCostUpdateMethod.Average)}})
+            Dim lAverageID As Long = clsParamVar.GetID(typConnection, "COST_UPDATE_METHOD", eCostUpdateMethod.Average, ManageParameters.ReturnTypes.NumField1)
             ProductTests.AddPreference(typConnection, "INVENTORY_PRICING", "BUY_COST_UPDATE_METHOD", lAverageID)
             ' 24 units at 2.00 in the receiving warehouse 1 and 12 in warehouse 2.
             Insert(typConnection, "INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice]) VALUES (@ProductID, @Date, 2)", New Hashtable From {{"@ProductID", lProductID}, {"@Date", Today.AddDays(-30)}})

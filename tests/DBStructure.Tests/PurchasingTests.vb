@@ -84,7 +84,6 @@ Public Class PurchasingTests
     Public Sub CancelledOrderIsNoLongerOnOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         SeedOrderNumbering(typConnection)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'PURCHASE_ORDER', 'Purchase Order', @Type)", New Hashtable From {{"@Type", CInt(eRecordLockType.PurchaseOrder)}}))
         Dim lProductID As Long
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
@@ -263,7 +262,6 @@ Public Class PurchasingTests
         Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
         Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
         Assert.Equal("PO0001-00", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
-        TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "PURCHASE_ORDER", CInt(eRecordLockType.PurchaseOrder))
         Dim typEdit As cls_PurchaseOrder = clsPurchaseOrder.GetPurchaseOrderDetails(typOrder.ID, typConnection)
         typEdit.PurchaseOrderLines(0).QtyOrdered = 5
 
@@ -385,7 +383,6 @@ Public Class PurchasingTests
 
     ''' <summary>The RECORD_LOCK_TYPE of purchase orders, and purchase order 1 locked by user 1 as a bulk edit holds it.</summary>
     Private Shared Sub LockForBulkEdit(typConnection As clsConnectionVars, lOrderID As Long)
-        TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "PURCHASE_ORDER", CInt(eRecordLockType.PurchaseOrder))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')"))
         typConnection.chlHandler.UserID = CInt(typConnection.dbcConnector.Identity)
         Assert.True(clsRecordLock.LockRecord(eRecordLockType.PurchaseOrder, lOrderID, typConnection, "PO0001"))

@@ -79,8 +79,8 @@ Public Class ReceivablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
+        Dim lReceiptDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.NumField1)
         Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Const lPeriodID As Long = 3
         Dim lDebtorID As Long
@@ -144,7 +144,7 @@ Public Class ReceivablesTests
         For Each eType As eDocumentReferenceType In {eDocumentReferenceType.Debtor_Receipt, eDocumentReferenceType.Creditor_Payment, eDocumentReferenceType.Creditor_Payment_AutoEFT,
                                                      eDocumentReferenceType.Journal, eDocumentReferenceType.ReconciliationExtra, eDocumentReferenceType.Creditor_Invoice,
                                                      eDocumentReferenceType.Creditor_AdjustmentNote, eDocumentReferenceType.PromptPayment, eDocumentReferenceType.BankDeposit}
-            dicTypes(eType) = AddParam(typConnection, "DOCUMENT_REF_TYPE", eType.ToString(), eType)
+            dicTypes(eType) = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eType, ManageParameters.ReturnTypes.NumField1)
         Next
         AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "ENTERED", eBankReconciliationStatus.Entered)
         AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "CANCELLED", eBankReconciliationStatus.Cancelled)
@@ -209,7 +209,7 @@ Public Class ReceivablesTests
         ' The parameters in the order the test below adds them: clsCashReceipt keeps their IDs for the process.
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "PRE_CASH_RECEIPT", "FMS_CashReceiptsHeader", "FolioNo", "PR")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lDebtorID)
         Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 60}
@@ -234,7 +234,7 @@ Public Class ReceivablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "PRE_CASH_RECEIPT", "FMS_CashReceiptsHeader", "FolioNo", "PR")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lDebtorID)
 
@@ -258,18 +258,14 @@ Public Class ReceivablesTests
         typBASYear = TaxTests.AddBASQuarter(typConnection)
         lPeriodID = LedgerTests.AddOpenMarch(typConnection)
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        lInvoiceDocTypeID = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "CRN", eDocumentReferenceType.Credit)
+        lInvoiceDocTypeID = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         lInvoiceTxnTypeID = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
-        For Each iRecordType As Integer In {1, 2, 4, 5}
-            AddParam(typConnection, "INVOICE_RECORD_TYPE", "RT" & iRecordType, iRecordType)
-        Next
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ABN]) VALUES ('D001', 'Acme Stores', '51 824 753 556')"))
         lDebtorID = typConnection.dbcConnector.Identity()
         Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
         typInvoice.CustID = lDebtorID
-        typInvoice.Type_InvCred = clsParamVar.GetClass(typConnection, "INVOICE_RECORD_TYPE", ManageParameters.ReturnTypes.Code, "RT1").ID
+        typInvoice.Type_InvCred = clsParamVar.GetID(typConnection, "INVOICE_RECORD_TYPE", eInvoiceRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
         Return typInvoice
     End Function

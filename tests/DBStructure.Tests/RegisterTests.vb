@@ -20,7 +20,7 @@ Public Class RegisterTests
     Public Sub RegisterOfInvoicesKeepsTheirFileAndCancellingReleasesThem()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "WELNEVIK_REGISTER_STATUS", "CANCELLED", eWELNEVIKRegisterStatus.Cancelled)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "WELNEVIK_REGISTER_STATUS", eWELNEVIKRegisterStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
         TestDatabase.AddAutoNumber(typConnection, "WELNEVIK_REGISTER", "WELNEVIKRegisterHeader", "RegisterNo", "W")
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [FlagField3]) VALUES ('INV001', 0)"))
         Dim lInvoiceID As Long = dbc.Identity

@@ -27,9 +27,6 @@ Public Class SalesDespatchTests
     ''' </summary>
     Friend Shared Function SeedStockInBin(ByVal typConnection As clsConnectionVars, ByVal decBinQty As Decimal, ByRef lCartonID As Long, ByRef lBatchBinID As Long) As Long
         TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
-        For Each eStatus In {eSalesOrdPhysicalStatus.Entered, eSalesOrdPhysicalStatus.PickJobGenerated, eSalesOrdPhysicalStatus.Picked, eSalesOrdPhysicalStatus.Despatched}
-            TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eStatus.ToString(), CInt(eStatus))
-        Next
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         Dim lProductID As Long = Insert(typConnection, "INSERT INTO [Product] ([Code]) VALUES ('WIDGET')", New Hashtable)
         lCartonID = Insert(typConnection, "INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [Description], [ConversionQty]) VALUES (@ProductID, @UOMID, 'Carton', 12)",

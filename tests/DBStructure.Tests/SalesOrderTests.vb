@@ -12,9 +12,8 @@ Public Class SalesOrderTests
             Assert.True(.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
                                  New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}}))
             TestDatabase.AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
-            lEnteredID = TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Entered", eSalesOrdPhysicalStatus.Entered)
+            lEnteredID = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1)
             Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
-            TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "SALES_ORDER", eRecordLockType.SalesOrder)
             Assert.True(.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')"))
             typConnection.chlHandler.UserID = CInt(.Identity)
             Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, 31, 4, 500)"))

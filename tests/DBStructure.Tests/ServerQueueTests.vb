@@ -33,10 +33,7 @@ Public Class ServerQueueTests
         Insert(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DO_NOT_AUTOMATICALLY_GEOCODE', @YesID)",
                New Hashtable From {{"@GroupID", lGroupID}, {"@YesID", clsYesNoVar.Yes(typConnection)}})
         TestDatabase.AddAutoNumber(typConnection, "CUSTOMER_ORDER", "CustomerOrder", "OrderNo", "CO")
-        For Each eStatus As eCustOrdPhysicalStatus In {eCustOrdPhysicalStatus.Entered, eCustOrdPhysicalStatus.PickJobGenerated, eCustOrdPhysicalStatus.PartPicked, eCustOrdPhysicalStatus.Picked,
-                                                       eCustOrdPhysicalStatus.Despatched, eCustOrdPhysicalStatus.Delivered, eCustOrdPhysicalStatus.Cancelled}
-            TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eStatus.ToString(), CInt(eStatus))
-        Next
+
         Insert(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (3, 31, 4, 500)", Nothing)
         Insert(typConnection, "INSERT INTO [WMS_ProdWHBatch] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [SOHQty]) VALUES (3, 31, 4, 'L1', 130)", Nothing)
         Insert(typConnection, "INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (3, 31, 4, 'L1', 10, 100)", Nothing)

@@ -102,7 +102,6 @@ Public Class ServicesFurtherJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPendingID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         Dim lSentID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOG_STATUS", "COMPLETE", EnumEmailLogStatus.Complete)
-        EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "ORDER", EnumEmailAndExportType.CustomerOrder)
         Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.CustomerOrder, 42, typConnection))
         Dim typLog As cls_SMSLog = clsSMSLog.GetSMSLog(" WHERE [DocumentID] = 42", typConnection)
         Assert.True(clsSMSLogLine.InsertSMSLogLine(New cls_SMSLogLine With {.SMSLogID = typLog.ID, .TelephoneNo = "0400 111 222", .StatusID = lPendingID, .AttemptNumber = 1}, typConnection))
@@ -310,7 +309,7 @@ Public Class ServicesFurtherJobsTests
         Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
         CustomerOrderTests.AddOrderNumbering(typConnection)
         CustomerOrderTests.AddStockRow(typConnection)
-        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
         Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
         Assert.Equal(0D, CDec(Scalar(typConnection, "SELECT [SOHQtyAllocated] FROM [CustomerOrderLine] WHERE [CustomerOrderID] = @p0", typOrder.ID)))
         ' Stock arrives in a pickable bin and the order is marked for reallocation.
@@ -413,7 +412,7 @@ Public Class ServicesFurtherJobsTests
     <Fact>
     Public Sub AMailingTypeHasAnSmsOnlyWhileItHoldsAnActiveTemplate()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "ORDER", EnumEmailAndExportType.CustomerOrder)
+        Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1)
         Assert.False(clsSMSTemplate.IsExist_SMSTemplate(EnumEmailAndExportType.CustomerOrder, typConnection))
         Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Shipped", .TemplateForID = lTypeID, .Message = "Shipped"}, typConnection))
         Dim typTemplate As cls_SMSTemplate = clsSMSTemplate.GetSMSTemplate(" WHERE [TemplateName] = 'Shipped'", typConnection)

@@ -253,8 +253,7 @@ Public Class ServicesJobsTests
         Dim lPhoneID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "PHONE", 0, 0)
         Dim lAccountsID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "ACCOUNTS", 0, 0)
         Dim lFaxID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "FAX", 0, 1)
-        Dim lRemittanceID As Long = TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "REMITTANCE", 4)
-        TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "PURCHASE_ORDER", 5)
+        Dim lRemittanceID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", 4, ManageParameters.ReturnTypes.NumField1)
         For Each typPhone In {New cls_Telephone With {.TelephoneTypeID = lPhoneID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0001", .IsDefault = 1},
                               New cls_Telephone With {.TelephoneTypeID = lAccountsID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0002"},
                               New cls_Telephone With {.TelephoneTypeID = lFaxID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0009", .IsDefault = 1}}

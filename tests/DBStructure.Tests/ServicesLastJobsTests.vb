@@ -34,7 +34,8 @@ Public Class ServicesLastJobsTests
     Private Shared Function AddMailTemplate(typConnection As clsConnectionVars, eType As EnumEmailAndExportType, sStatementName As String, sStatement As String,
                                             sSubject As String, sFilename As String, sRtf As String) As cls_EmailDocumentTemplate
         Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES (@p0, @p1, @p0)", sStatementName, sStatement)
-        Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', @p0, @p0, @p1, @p2)", eType.ToString.ToUpper, sStatementName, CInt(eType))
+        Add(typConnection, "UPDATE [Param] SET [Value] = @p0 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p1", sStatementName, CInt(eType))
+        Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eType, ManageParameters.ReturnTypes.NumField1)
         Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = sSubject, .TemplateForID = lTypeID, .Sender = "accounts@example.test",
                                                                .Subject = sSubject, .Active = 1, .Filename = sFilename, .DefaultPath = ""}
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
@@ -120,8 +121,9 @@ Public Class ServicesLastJobsTests
         Dim lWarehouseTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "WAREHOUSE", ReferenceType.WAREHOUSE)
         ' One statement names the order's receiver and its sender, the warehouse it leaves from.
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_PARTIES', 'SELECT [CustomerID] AS [ReceiverID], [WarehouseID] AS [SenderID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order parties')")
-        Dim lMailTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [NumField3], [NumField4], [FlagField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @p0, @p1, @p2, @p3, 1, 'MAILMERGE_CUSTOMER_ORDER')",
-                                      CInt(EnumEmailAndExportType.CustomerOrder), lWarehouseTypeID, lDebtorTypeID, lStatementID)
+        Add(typConnection, "UPDATE [Param] SET [NumField2] = @p1, [NumField3] = @p2, [NumField4] = @p3, [FlagField1] = 1, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0",
+            CInt(EnumEmailAndExportType.CustomerOrder), lWarehouseTypeID, lDebtorTypeID, lStatementID)
+        Dim lMailTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1)
         Dim lDespatchTypeID As Long = TestDatabase.AddParam(typConnection, "EMAIL_TYPE", "DESPATCH", 0)
         Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Despatch", .TemplateForID = lMailTypeID, .Sender = "office@example.test", .SenderEmailTypeID = lDespatchTypeID,
                                                                .Subject = "Order <<ORDERNO>> despatched", .Active = 1, .Filename = "Docket_<<ORDERNO>>", .DefaultPath = ""}

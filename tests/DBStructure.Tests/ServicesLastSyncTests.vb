@@ -65,7 +65,7 @@ Public Class ServicesLastSyncTests
         Dim typConnection = TestDatabase.Connect()
         Dim hshStatus As New Dictionary(Of eSalesOrdPhysicalStatus, Long)
         For Each eStatus In {eSalesOrdPhysicalStatus.Entered, eSalesOrdPhysicalStatus.Forecast, eSalesOrdPhysicalStatus.Invoiced, eSalesOrdPhysicalStatus.Action, eSalesOrdPhysicalStatus.Complete}
-            hshStatus(eStatus) = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SALES_ORDER_PHYSICAL_STATUS', @p0, @p0, @p1)", eStatus.ToString, CInt(eStatus))
+            hshStatus(eStatus) = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eStatus, ManageParameters.ReturnTypes.NumField1)
         Next
         ' Costs of product 5: the one in force on the despatch date is taken.
         Exec(typConnection, "INSERT INTO [ProductCost] ([ProductID], [EffectiveDate], [CostPrice], [ProvisionalFlag]) VALUES (5, '2026-01-01', 4.5, 0)")

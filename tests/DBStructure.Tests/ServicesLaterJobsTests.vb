@@ -141,7 +141,7 @@ Public Class ServicesLaterJobsTests
     <Fact>
     Public Sub EmailTemplateIsEditedAndFoundForItsDocumentType()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lInvoiceTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lAccountsID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 0)
         Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Invoice mail", .TemplateForID = lInvoiceTypeID, .Sender = "accounts@example.com",
                                                                .Subject = "Invoice <<INVOICENO>>", .Active = 1, .Filename = "Invoice <<INVOICENO>>", .DefaultPath = ""}
@@ -224,8 +224,9 @@ Public Class ServicesLaterJobsTests
         Dim lCreditorTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "CREDITOR", ReferenceType.CREDITOR)
         ' The mailing type's statement names the credit's receiver (NumField4), and its flag sends it through the generic builder.
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('PURCHASE_CREDIT_RECEIVER', 'SELECT [SupplierID] AS [ReceiverID] FROM [PurchaseCredit] WHERE [ID] = %DocumentID%', 'Purchase credit receiver')")
-        Dim lMailTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [NumField4], [FlagField1], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'PURCHASE_CREDIT', 'Purchase credit', @p0, @p1, @p2, 1, 'MAILMERGE_PURCHASE_CREDIT')",
-                                      CInt(EnumEmailAndExportType.PurchaseCredit), lCreditorTypeID, lStatementID)
+        Add(typConnection, "UPDATE [Param] SET [NumField3] = @p1, [NumField4] = @p2, [FlagField1] = 1, [TextField1] = 'MAILMERGE_PURCHASE_CREDIT' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0",
+            CInt(EnumEmailAndExportType.PurchaseCredit), lCreditorTypeID, lStatementID)
+        Dim lMailTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.PurchaseCredit, ManageParameters.ReturnTypes.NumField1)
         EmailJobsTests.AddTemplate(typConnection, sFolder, lMailTypeID, "Credit <<CREDITNO>> from <<SUPPLIERCODE>>", "Credit_<<CREDITNO>>")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "returns@supplies.test")
         Dim lCreditID As Long = Add(typConnection, "INSERT INTO [PurchaseCredit] ([CreditNo], [SupplierID]) VALUES ('PC-5', @p0)", lCreditorID)
@@ -240,7 +241,7 @@ Public Class ServicesLaterJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PurchaseOrder, EnumEmailLogDetailRunType.PurchaseOrder)
-        Dim lMailTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "PURCHASEORDER", EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER")
+        Dim lMailTypeID As Long = EmailJobsTests.MailingType(typConnection, EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER")
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(New cls_EmailDocumentTemplate With {.TemplateName = "Order", .TemplateForID = lMailTypeID, .Sender = "", .Subject = "Order <<ORDERNO>>", .Active = 1, .Filename = "PO", .DefaultPath = ""}, typConnection))
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "sales@supplies.test")
         Dim lOrderID As Long = Add(typConnection, "INSERT INTO [PurchaseOrder] ([OrderNo], [SupplierID]) VALUES ('PO-13', @p0)", lCreditorID)

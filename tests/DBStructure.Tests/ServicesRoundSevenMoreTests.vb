@@ -58,9 +58,9 @@ Public Class ServicesRoundSevenMoreTests
         Directory.CreateDirectory(sFolder)
         Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
         Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = sFolder}, typConnection))
-        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', 'MAILMERGE_INVOICE', @Enum)", New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.Invoice)}}))
+        Assert.True(db.ExecSQL("UPDATE [Param] SET [Value] = 'MAILMERGE_INVOICE' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum", New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.Invoice)}}))
         Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Order", .Sender = "office@example.test", .Subject = "Order <<ORDERNO>>", .Active = 1, .Filename = "PO_<<ORDERNO>>", .DefaultPath = "",
-            .TemplateForID = EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "PURCHASEORDER", EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER")}
+            .TemplateForID = EmailJobsTests.MailingType(typConnection, EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER")}
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
         File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".rtf"), "{\rtf1\ansi Please find the document attached.}")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "sales@supplies.test")

@@ -90,8 +90,9 @@ Partial Public Class ServicesRoundSixTests
         Dim lDebtorTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "DEBTOR", ReferenceType.DEBTOR)
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_RECEIVER', 'SELECT [CustomerID] AS [ReceiverID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order receiver')")
         Dim lDocketItemID As Long = EmailJobsTests.AddEnumParam(typConnection, "ICS_FORMS_REPORT_ITEM", "DESPATCH_DOCKET", enumICSFormsReportItem.WMS_DespatchDocket)
-        Dim lMailTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [NumField4], [FlagField1], [TextField1], [TextField2], [TextField5], [TextField6]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @p0, @p1, @p2, 1, 'MAILMERGE_CUSTOMER_ORDER', 'CustomerOrderID', '1', @p3)",
-                                      CInt(EnumEmailAndExportType.CustomerOrder), lDebtorTypeID, lStatementID, lDocketItemID.ToString)
+        Add(typConnection, "UPDATE [Param] SET [NumField3] = @p1, [NumField4] = @p2, [FlagField1] = 1, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER', [TextField2] = 'CustomerOrderID', [TextField5] = '1', [TextField6] = @p3 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0",
+            CInt(EnumEmailAndExportType.CustomerOrder), lDebtorTypeID, lStatementID, lDocketItemID.ToString)
+        Dim lMailTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1)
         EmailJobsTests.AddTemplate(typConnection, sFolder, lMailTypeID, "Order <<ORDERNO>> despatched", "Docket_<<ORDERNO>>")
         Dim lOrderID As Long = Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [CustomerID], [Reference]) VALUES ('CO-7', @p0, 'PO 55')", EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test"))
         Assert.True(New clsEmailLog.CustomerOrder(typConnection).EmailCustomerOrder(lOrderID, "PO 55"))

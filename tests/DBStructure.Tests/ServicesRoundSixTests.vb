@@ -100,7 +100,7 @@ Public Class ServicesRoundSixTests
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
         ' The invoice names its run (NumField10), whose type says which printout the mail carries.
         Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
-        Dim lInvoiceTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "INVOICE_RECORD_TYPE", "INVOICE", eInvoiceRecordType.Invoice)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "INVOICE_RECORD_TYPE", eInvoiceRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lInvoiceID As Long = Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [Type_InvCred], [NumField10], [TotalAmount]) VALUES ('INV-9', @p0, @p1, @p2, 110)", lDebtorID, lInvoiceTypeID, lRunTypeID)
         AddLayout(typConnection, "TMS_ManualInvoice", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %InvoiceID%", "InvoiceNo")
         Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoice(lInvoiceID, "INV-9"))
@@ -319,7 +319,7 @@ Public Class ServicesRoundSixTests
         Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_FIELDS', 'SELECT [OrderNo], [CustomerReference] FROM [CustomerOrder]', 'Customer order fields')")
         Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo]) VALUES ('CO-7')")
         ' The mailing type is found by its enum (NumField1); its Value names the statement.
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', 'CUSTOMER_ORDER_FIELDS', @p0)", CInt(EnumEmailAndExportType.CustomerOrder))
+        Add(typConnection, "UPDATE [Param] SET [Value] = 'CUSTOMER_ORDER_FIELDS' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0", CInt(EnumEmailAndExportType.CustomerOrder))
 
         Dim dvwFields As DataView = clsEmailDocumentTemplate.GetFields_Generic(EnumEmailAndExportType.CustomerOrder, typConnection)
 

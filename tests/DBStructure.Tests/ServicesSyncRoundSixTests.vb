@@ -39,8 +39,7 @@ Public Class ServicesSyncRoundSixTests
         ' The parameters in the order the receivables tests add them: clsCashReceipt keeps their IDs for the process.
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim lDebtorID As Long
@@ -68,7 +67,7 @@ Public Class ServicesSyncRoundSixTests
         Dim lYearID As Long
         Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
         AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
-        Dim lJournalDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
+        Dim lJournalDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 12, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 0)"))
         Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
         ' The site's journal arrives updated, in the site's Updated status.

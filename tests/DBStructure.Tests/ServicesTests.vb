@@ -201,8 +201,7 @@ Public Class ServicesTests
         Dim dbc = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'CRM_NOTES', 'CRM notes', 'CRM_Notes', 'TxnNo', 'CN', 4, 1, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CRM_STATUS', 'OPEN', 'Open', 0, 1), ('CRM_STATUS', 'CLOSED', 'Closed', 1, 1)"))
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('INTERVAL', 'WEEK', 'Weeks', 2, 1)"))
-        Dim lWeeksID As Long = dbc.Identity
+        Dim lWeeksID As Long = clsParamVar.GetID(typConnection, "INTERVAL", EnumIntervalType.Week, ManageParameters.ReturnTypes.NumField1)
         ' The status IDs are kept for the process; this database's rows are read afresh.
         clsCRM_Notes.StatusID_Open(typConnection) = 0
         clsCRM_Notes.StatusID_Closed(typConnection) = 0

@@ -12,9 +12,9 @@ Public Class ServicesTraceMoreTests
             Directory.CreateDirectory(sFolder)
             Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
             Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = sFolder}, typConnection))
-            Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [TextField1], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', 'MAILMERGE_INVOICE', 'MAILMERGE_INVOICE', @Enum)", New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.Invoice)}}))
+            Assert.True(db.ExecSQL("UPDATE [Param] SET [Value] = 'MAILMERGE_INVOICE' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum", New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.Invoice)}}))
         End If
-        Dim lTypeID As Long = If(eType = EnumEmailAndExportType.Invoice, db.Identity, EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType, sStatementName))
+        Dim lTypeID As Long = EmailJobsTests.MailingType(typConnection, eType, If(eType = EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE", sStatementName))
         Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = sSubject, .Sender = "accounts@example.test", .Subject = sSubject, .Active = 1, .Filename = sFilename, .DefaultPath = "", .TemplateForID = lTypeID}
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
         File.WriteAllText(Path.Combine(sFolder, typTemplate.ID & ".rtf"), "{\rtf1\ansi Please find the document attached.}")
@@ -169,8 +169,8 @@ Public Class ServicesTraceMoreTests
         Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = "/srv/templates"}, typConnection))
         typConnection.chlHandler.ServerInterface = New FileServerStandIn
         Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('EMAIL_CREDIT_NOTE', 'SELECT [fms_invoiceheader].[InvoiceNo] FROM [FMS_InvoiceHeader]', 'Credit note')"))
-        Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'CREDITNOTES', 'Credit notes', 'EMAIL_CREDIT_NOTE', @Enum)", New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CreditNotes)}}))
-        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Credit", .TemplateForID = db.Identity, .Sender = "accounts@example.test", .Subject = "Credit note <<CREDITNOTENO>> for <<CUSTOMERNO>>", .Active = 1, .Filename = "CN_<<CREDITNOTENO>>", .DefaultPath = ""}
+        Assert.True(db.ExecSQL("UPDATE [Param] SET [Value] = 'EMAIL_CREDIT_NOTE' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum", New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CreditNotes)}}))
+        Dim typTemplate As New cls_EmailDocumentTemplate With {.TemplateName = "Credit", .TemplateForID = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CreditNotes, ManageParameters.ReturnTypes.NumField1), .Sender = "accounts@example.test", .Subject = "Credit note <<CREDITNOTENO>> for <<CUSTOMERNO>>", .Active = 1, .Filename = "CN_<<CREDITNOTENO>>", .DefaultPath = ""}
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(typTemplate, typConnection))
         typConnection.chlHandler.ServerInterface.SaveFile(New SystemPublicInterface.cls_FileStructure With {.Filename = "/srv/templates\" & typTemplate.ID & ".rtf", .FileContent = System.Text.Encoding.ASCII.GetBytes("{\rtf1\ansi Your credit note is attached.}")})
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")

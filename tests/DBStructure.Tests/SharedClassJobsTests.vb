@@ -186,7 +186,7 @@ Public Class SharedClassJobsTests
         Dim clsServer As New FileServerStandIn
         typConnection.chlHandler.ServerInterface = clsServer
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
-        Dim lPodID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "POD", eConsignOperStatus.POD)
+        Dim lPodID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.POD, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')")
         Dim typPOD As New cls_POD With {.ConsignmentID = lConsignmentID, .ConsignmentNo = "CN000001", .ActualDeliveryDate = #2026-03-02#, .ActualDeliveryTime = #2026-03-02 14:30#,
                                         .PhysicalStatusID = lPodID, .PODImageFilename = "signature.png", .PODImage = New Drawing.Bitmap(30, 10)}
@@ -263,7 +263,7 @@ Public Class SharedClassJobsTests
         ForgetLists(GetType(clsCostDisplayMethodVar), GetType(clsIntervalVar), GetType(clsTelephoneVar))
         Dim lLandedID As Long = TestDatabase.AddParam(typConnection, "COST_DISPLAY_METHOD", "LANDED", EnumCostDiplayMethod.LastLandedCost)
         Dim lPurchaseID As Long = TestDatabase.AddParam(typConnection, "COST_DISPLAY_METHOD", "PURCHASE", EnumCostDiplayMethod.LastPurchaseCost)
-        Dim lWeekID As Long = TestDatabase.AddParam(typConnection, "INTERVAL", "WEEK", EnumIntervalType.Week)
+        Dim lWeekID As Long = clsParamVar.GetID(typConnection, "INTERVAL", EnumIntervalType.Week, ManageParameters.ReturnTypes.NumField1)
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [FlagField2], [FlagField1]) VALUES ('TELEPHONE_TYPE', 'FAX', 'Fax', 5, @p0)", TelephoneType.Fax)
         Dim lFaxID As Long = typConnection.dbcConnector.Identity()
 
@@ -275,7 +275,7 @@ Public Class SharedClassJobsTests
         Assert.Equal(TelephoneType.Fax, clsTelephoneVar.GetEnumValue(lFaxID, typConnection))
         ' An ID that is none of theirs gives the first member (0) or no value.
         Assert.Equal(CType(0, EnumIntervalType), clsIntervalVar.GetEnumValue(lFaxID, typConnection))
-        Assert.Equal("", clsIntervalVar.GetValue(EnumIntervalType.Month, typConnection))
+        Assert.Equal("", clsIntervalVar.GetValue(CType(0, EnumIntervalType), typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -299,7 +299,6 @@ Public Class SharedClassJobsTests
     <Fact>
     Public Sub AnExportTypesFileNameAndFolderAreFoundAndAFileNameIsMadeFromItsMask()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', 'INVOICE', 'Invoice', @p0)", EnumEmailAndExportType.Invoice)
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [FlagField1]) VALUES ('EXPORT_FILE_INFO', 'INVOICE', 'exports', 'INV_<InvoiceNo>_<InvoiceDate,yyyyMMdd>.pdf', 1)")
         clsParamVar.Reset(typConnection, "EXPORT_MAILING_TYPE")
 
@@ -422,7 +421,7 @@ Public Class SharedClassJobsTests
         Dim clsServer As New FileServerStandIn
         typConnection.chlHandler.ServerInterface = clsServer
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('POD_IMAGE_LOCATION', 'DEFAULT', 'Default', 'pods')")
-        Dim lNoPodID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "NOPOD", eConsignOperStatus.NoPOD)
+        Dim lNoPodID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.NoPOD, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000002')")
         Dim sPdf As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".pdf")
         File.WriteAllText(sPdf, "%PDF-1.4 signed")

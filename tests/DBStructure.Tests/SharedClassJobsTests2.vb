@@ -23,7 +23,7 @@ Public Class SharedClassJobsTests2
         Try
             Dim lDriverID As Long
             Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
-            Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "WORK_DIARY_STATUS", "ENTERED", eWorkDiaryStatus.Entered)
+            Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "WORK_DIARY_STATUS", eWorkDiaryStatus.Entered, ManageParameters.ReturnTypes.NumField1)
             Dim lDepotID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name], [TimeZoneID]) VALUES ('BNE', 'Brisbane', @p0)", lTimeZoneID)
             Add(typConnection, "UPDATE [TMS_Driver] SET [DepotID] = @p0 WHERE [ID] = @p1", lDepotID, lDriverID)
             Dim lFleetID As Long = Add(typConnection, "INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T1', '123ABC')")

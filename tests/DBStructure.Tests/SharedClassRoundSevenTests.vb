@@ -7,7 +7,6 @@ Public Class SharedClassRoundSevenTests
     <Fact>
     Public Sub ASentNextJobSmsMarksItsConsignmentsLineOnTheManifest()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "NEXTJOB", EnumEmailAndExportType.Consignment_NextJob_Alert)
         TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         ' MANIFEST_SMS_STATUS is read by its Value: 2 next job sent, 3 next job failed.
         Dim lSentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_SENT', 'Next job sent', '2')")

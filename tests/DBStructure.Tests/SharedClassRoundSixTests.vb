@@ -111,7 +111,7 @@ Public Class SharedClassRoundSixTests
     <Fact>
     Public Sub ARecordLockIsTakenUnderTheClientsSession()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lTypeID As Long = TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "PURCHASE_ORDER", eRecordLockType.PurchaseOrder)
+        Dim lTypeID As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.PurchaseOrder, ManageParameters.ReturnTypes.NumField1)
         Try
             Mod_GlobalVariables.SetWinsockClient(New Winsock.Winsock With {.SessionName = "TERMINAL-7"}, typConnection)
 
@@ -128,8 +128,6 @@ Public Class SharedClassRoundSixTests
     <Fact>
     Public Sub TheSavedMessageNamesTheKindOfDocumentByItsLockType()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('RECORD_LOCK_TYPE', 'PURCHASE_ORDER', 'Purchase order', @p0)", CInt(eRecordLockType.PurchaseOrder))
-
         clsCommonFunctions.ShowSavedMessage(eRecordLockType.PurchaseOrder, "PO0001", typConnection)
 
         ' The information box is the history's only message.
@@ -289,7 +287,8 @@ Public Class SharedClassRoundSixTests
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOG_STATUS', 'PENDING', 'Pending', @p0, @p0)", CInt(EnumEmailLogStatus.Pending))
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedSender', @p0, '', 0, 0, 0, 0, 0, '', 'Sender')",
                                        "SELECT [SenderTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
-        Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1)", EnumEmailAndExportType.Consignment_Created_Alert, lStatementID.ToString)
+        Add(typConnection, "UPDATE [Param] SET [Value] = @p1 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0", EnumEmailAndExportType.Consignment_Created_Alert, lStatementID.ToString)
+        Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Consignment_Created_Alert, ManageParameters.ReturnTypes.NumField1)
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
         Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .Message = "Your pickup is booked"}, typConnection))
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [SenderTelephoneNo]) VALUES ('CN000001', '0400 000 001')")

@@ -30,7 +30,8 @@ Public Class SharedClassSmsTests
                                         "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
         Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedMerge', @p0, '', 0, 0, 0, 0, 0, '', 'Merge')",
             "SELECT * FROM (SELECT [ID], [Consignment_Number] AS [ConsignmentNo] FROM [TMS_Consignment]) AS [C]")
-        Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1, 'smsCreatedMerge')", EnumEmailAndExportType.Consignment_Created_Alert, lRecipientsID.ToString)
+        Add(typConnection, "UPDATE [Param] SET [Value] = @p1, [TextField1] = 'smsCreatedMerge' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0", EnumEmailAndExportType.Consignment_Created_Alert, lRecipientsID.ToString)
+        Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Consignment_Created_Alert, ManageParameters.ReturnTypes.NumField1)
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
         ' The provider and its set-up, which names this machine's stand-in and the account.
         Dim lProviderID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SMS_PROVIDER', 'MESSAGEMEDIA', 'MessageMedia', 'clsSendSMS_MessageMedia')")

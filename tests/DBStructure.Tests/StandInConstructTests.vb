@@ -13,7 +13,7 @@ Public Class StandInConstructTests
     Public Sub JobIsReadBackWithItsProcessesInTheirOrder()
         ' ... ORDER BY [SortingPosition]: the list's [MFG_JobProcess].[SortingPosition], though the joined BOM process has one too.
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lStatusID As Long = TestDatabase.AddParam(typConnection, "MFG_JOB_STATUS", "SCHEDULED", ICS_Enums.MFG_JOB_STATUS.Scheduled)
+        Dim lStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lFrame As Long = SeedProduct(typConnection, "FRAME")
         Dim lTube As Long = SeedProduct(typConnection, "TUBE")
         Dim lBolt As Long = SeedProduct(typConnection, "BOLT")

@@ -10,8 +10,7 @@ Public Class StandInResultTypeTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lDriverID As Long
         Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
-        Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
-        TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
+        Dim lStandardID As Long = clsParamVar.GetID(typConnection, "FATIGUE_SCHEME", eFatigueScheme.STD, ManageParameters.ReturnTypes.NumField1)
         TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
         ' 1 March: work from 18:00 to midnight, saved as the driver's diary.
@@ -112,7 +111,7 @@ Public Class StandInResultTypeTests
         Dim lCarton32ID As Long = typConnection.dbcConnector.Identity
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code]) VALUES (4, 'A-01')"))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (3, 32, 4, @BinID, 30)", New Hashtable From {{"@BinID", typConnection.dbcConnector.Identity}}))
-        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), lCartonID)
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), lCartonID)
         typOrder.CustomerOrderLines.Add(New cls_CustomerOrderLine With {.LineNumber = "2", .ProductID = 32, .QtyOrdered = 1, .ProductUOMID = lCarton32ID})
         Assert.NotEqual("", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
 
@@ -127,7 +126,7 @@ Public Class StandInResultTypeTests
         ' DATEDIFF(dd, despatch, UseByDate) / CAST(dbo.GetProductShelfLifeDays(...) AS DECIMAL(18,6)): 30 days left of a
         ' 120-day life is 25 percent (SQLite kept 120 a whole number and divided 30 by it as one: 0).
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lDaysID As Long = TestDatabase.AddParam(typConnection, "INTERVAL", "DAYS", 1)
+        Dim lDaysID As Long = clsParamVar.GetID(typConnection, "INTERVAL", 1, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Product] ([Code], [ShelfLifeInterval], [ShelfLifeIntervalID]) VALUES ('MILK', 120, @DaysID)", New Hashtable From {{"@DaysID", lDaysID}}))
         Dim lProductID As Long = typConnection.dbcConnector.Identity
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [UseByDate], [SOHQty]) VALUES (1, @ProductID, 1, 'B1', @UseBy, 10)", New Hashtable From {{"@ProductID", lProductID}, {"@UseBy", #2026-07-31#}}))

@@ -171,8 +171,7 @@ Public Class StandInTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         AddAutoNumber(typConnection, "COMMON_NUMBER", "CommonNumber", "DocNumber", "J")
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('MFG_JOB_STATUS', 'SCHEDULED', 'SCHEDULED', @Value, 1)", New Hashtable From {{"@Value", CInt(ICS_Enums.MFG_JOB_STATUS.Scheduled)}}))
-        Dim lStatusID As Long = dbc.Identity
+        Dim lStatusID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('FRAME', 'FRAME')"))
         Dim typJob As New cls_MFG_Job With {.JobNumber = "", .ProductID = dbc.Identity, .Quantity = 1, .OriginalQuantity = 1, .OutstandingQuantity = 1, .StatusID = lStatusID,
                                             .WarehouseID = 3, .FGWarehouseID = 3, .JobDate = #3/1/2027#, .ScheduledStartDate = #3/2/2027#, .ScheduledFinishDate = #3/5/2027#, .DateRequired = #3/6/2027#}
@@ -257,12 +256,11 @@ Public Class StandInTests
         ' and the manifest line takes its row from it (UPDATE [MTRK] SET ... FROM @NewID AS NewID INNER JOIN ...).
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Dim lDepotLocationID As Long = AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
-        Dim lPickupID As Long = AddParam(typConnection, "TRACKING_STATUS", "PICKUP", e_TrackingStatus.Pickup)
-        Dim lProposedID As Long = AddParam(typConnection, "TRACKING_STATUS", "PROPOSED", e_TrackingStatus.Proposed)
-        Dim lPickedUpID As Long = AddParam(typConnection, "TRACKING_STATUS", "PICKEDUP", e_TrackingStatus.PickedUp)
-        Dim lCompletedID As Long = AddParam(typConnection, "TRACKING_STATUS", "COMPLETED", e_TrackingStatus.Completed)
-        AddParam(typConnection, "TRACKING_STATUS", "SCHEDULED", e_TrackingStatus.Scheduled)
+        Dim lDepotLocationID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.NumField1)
+        Dim lPickupID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Pickup, ManageParameters.ReturnTypes.NumField1)
+        Dim lProposedID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Proposed, ManageParameters.ReturnTypes.NumField1)
+        Dim lPickedUpID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.PickedUp, ManageParameters.ReturnTypes.NumField1)
+        Dim lCompletedID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Completed, ManageParameters.ReturnTypes.NumField1)
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber], [FromDepotID], [ToDepotID]) VALUES ('M1', 2, 4)"))
         Dim lManifestID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [DirectDeliveryFlag]) VALUES ('CN000001', 0)"))

@@ -28,7 +28,7 @@ Public Class StandInTests2
     Private Shared Function CreateSnapshot(ByVal typConnection As clsConnectionVars, Optional ByVal eMethod As eStorageCalcType = eStorageCalcType.Cubic) As Long
         Dim typSnapshot As New cls_WMS_StockSnapshot With {.PrincipalID = 4, .WarehouseID = 2, .EffectiveDate = #3/3/2024#}
         Assert.True(clsStockSnapshot.InsertSnapshot(typSnapshot, typConnection), typConnection.chlHandler.GetMessageHistory())
-        Dim typPrincipal As New cls_WMS_Principal With {.ID = 4, .StorageCalcMethodID = TestDatabase.AddParam(typConnection, "STORAGE_CALC_TYPE", eMethod.ToString(), eMethod)}
+        Dim typPrincipal As New cls_WMS_Principal With {.ID = 4, .StorageCalcMethodID = clsParamVar.GetID(typConnection, "STORAGE_CALC_TYPE", eMethod, ManageParameters.ReturnTypes.NumField1)}
 
         Assert.True(New clsStockSnapshot().CreateSnapshotDetailsByReceiptDate(typSnapshot.ID, typPrincipal, 2, #3/3/2024#, False, False, typConnection, False, False, New clsDefaultValueVar(typConnection, "STORAGE")), typConnection.chlHandler.GetMessageHistory() & typConnection.dbcConnector.GetErrorException?.ToString())
         Return typSnapshot.ID
@@ -109,8 +109,7 @@ Public Class StandInTests2
         ' DATEPART(Month, ...) + '-' + DATEPART(Day, ...) AS DateTime), of the stocktake's column and of a variable set from it.
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ProductTests.AddPreference(typConnection, "STOCKTAKE", clsDefaultValueVar.DefaultVar.DO_NOT_COUNT_WIP, clsYesNoVar.Yes(typConnection))
-        TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "UPDATED", eStocktakeStatus.Updated)
-        Dim colStock As New Hashtable From {{"@StatusID", TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "ENTRY_COMPLETED", eStocktakeStatus.EntryCompleted)}, {"@Taken", #3/5/2024 2:30:00 PM#}}
+        Dim colStock As New Hashtable From {{"@StatusID", clsParamVar.GetID(typConnection, "STOCKTAKE_STATUS", eStocktakeStatus.EntryCompleted, ManageParameters.ReturnTypes.NumField1)}, {"@Taken", #3/5/2024 2:30:00 PM#}}
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [WIPBinLocationID]) VALUES ('WH1', 'Counted warehouse', 9)"))
             colStock("@WarehouseID") = .Identity
@@ -157,7 +156,7 @@ Public Class StandInTests2
         ' CheckFleetCapacity: CAST(EstStartDateTime AS DATE) = '2026-03-02T00:00:00.000'; SQL Server reads the text as a
         ' date, so the manifest starting at 06:30 that day is found.
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim colManifest As New Hashtable From {{"@StatusID", TestDatabase.AddParam(typConnection, "MANIFEST_STATUS", "PROPOSED", e_ManifestStatus.Proposed)}, {"@Start", #3/2/2026 6:30:00 AM#}}
+        Dim colManifest As New Hashtable From {{"@StatusID", clsParamVar.GetID(typConnection, "MANIFEST_STATUS", e_ManifestStatus.Proposed, ManageParameters.ReturnTypes.NumField1)}, {"@Start", #3/2/2026 6:30:00 AM#}}
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [TMS_Manifest] ([DeliveryRunID], [EstStartDateTime], [StatusID]) VALUES (7, @Start, @StatusID)", colManifest))
             colManifest("@ManifestID") = .Identity
@@ -182,10 +181,8 @@ Public Class StandInTests2
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim colJobs As New Hashtable From {{"@Overdue", Date.Now.AddHours(-1)}, {"@Due", Date.Now.AddHours(1)}}
         With typConnection.dbcConnector
-            ' The job statuses, found by their Value: 5 is completed.
-            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MFG_JOB_STATUS', 'COMPLETED', 'Completed', '5')"))
-            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MFG_JOB_STATUS', 'RELEASED', 'Released', '3')"))
-            colJobs("@ReleasedID") = .Identity
+            ' The job statuses are found by their Value: 5 is completed.
+            colJobs("@ReleasedID") = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled)
             Assert.True(.ExecSQL("INSERT INTO [MFG_WorkCentre] ([Code], [IsAutoComplete]) VALUES ('PACK', 1)"))
             colJobs("@WorkCentreID") = .Identity
             Assert.True(.ExecSQL("INSERT INTO [MFG_Job] ([JobNumber], [WorkCentreID], [StatusID], [ScheduledFinishDate]) VALUES ('J1', @WorkCentreID, @ReleasedID, @Overdue)", colJobs))

@@ -1,12 +1,11 @@
 ''' <summary>Warehouse counting on the stand-in database: stocktake status changes, cancelling and counting lines.</summary>
 Public Class StockCountTests
 
-    ''' <summary>Seeds the STOCKTAKE_STATUS rows (NumField1 = eStocktakeStatus) and returns their Param IDs by status.</summary>
+    ''' <summary>The shipped STOCKTAKE_STATUS rows (NumField1 = eStocktakeStatus): their Param IDs by status.</summary>
     Friend Shared Function SeedStatuses(typConnection As clsConnectionVars) As Dictionary(Of eStocktakeStatus, Long)
         Dim dicStatus As New Dictionary(Of eStocktakeStatus, Long)
         For Each eStatus As eStocktakeStatus In [Enum].GetValues(GetType(eStocktakeStatus))
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('STOCKTAKE_STATUS', @Code, @Code, @Num)", New Hashtable From {{"@Code", eStatus.ToString()}, {"@Num", CInt(eStatus)}}))
-            dicStatus(eStatus) = typConnection.dbcConnector.Identity
+            dicStatus(eStatus) = clsParamVar.GetID(typConnection, "STOCKTAKE_STATUS", eStatus, ManageParameters.ReturnTypes.NumField1)
         Next
         Return dicStatus
     End Function
@@ -107,8 +106,7 @@ Public Class StockCountTests
         Dim lStatus(1) As Long
         With typConnection.dbcConnector
             For nStatus As Integer = 0 To 1
-                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('BATCH_PICK_JOB_STATUS', @Code, @Code, @Value)", New Hashtable From {{"@Code", {"ENTERED", "CONFIRMED"}(nStatus)}, {"@Value", nStatus + 1}}))
-                lStatus(nStatus) = .Identity
+                lStatus(nStatus) = clsParamVar.GetID(typConnection, "BATCH_PICK_JOB_STATUS", nStatus + 1)
             Next
             Assert.True(.ExecSQL("INSERT INTO [FML_BatchPickJob] ([PickNumber], [BatchCardID], [WarehouseID], [StatusID], [PickQty], [IssueNo]) VALUES ('B100-1', 40, 2, @StatusID, 25, 1)", New Hashtable From {{"@StatusID", lStatus(1)}}))
             Assert.True(.ExecSQL("INSERT INTO [FML_BatchPickJob] ([PickNumber], [BatchCardID], [WarehouseID], [StatusID], [PickQty], [IssueNo]) VALUES ('B100-2', 40, 2, @StatusID, 15, 2)", New Hashtable From {{"@StatusID", lStatus(0)}}))
@@ -127,14 +125,13 @@ Public Class StockCountTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>Seeds PALLET_LOAD numbering (PL and 5 digits) and the PALLET_LOAD_STATUS rows 1 and 2. Returns {status 1, status 2} IDs.</summary>
+    ''' <summary>Seeds PALLET_LOAD numbering (PL and 5 digits); returns the IDs of the shipped PALLET_LOAD_STATUS rows 1 and 2.</summary>
     Private Shared Function SeedPalletLoadParams(typConnection As clsConnectionVars) As Long()
         Dim lStatus(1) As Long
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'PALLET_LOAD', 'Pallet loads', 'WMS_PalletLoad', 'LoadNo', 'PL', '', 5, 1)"))
             For nStatus As Integer = 0 To 1
-                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('PALLET_LOAD_STATUS', @Code, @Code, @Num)", New Hashtable From {{"@Code", {"ENTERED", "DESPATCHED"}(nStatus)}, {"@Num", nStatus + 1}}))
-                lStatus(nStatus) = .Identity
+                lStatus(nStatus) = clsParamVar.GetID(typConnection, "PALLET_LOAD_STATUS", nStatus + 1, ManageParameters.ReturnTypes.NumField1)
             Next
         End With
         Return lStatus

@@ -4,8 +4,8 @@ Public Class StockPostingTests
     <Fact>
     Public Sub PostingAStocktakeAppliesEachVarianceToTheBinAndMarksItUpdated()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lEntryCompletedID As Long = TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "ENTRY_COMPLETED", eStocktakeStatus.EntryCompleted)
-        Dim lUpdatedID As Long = TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "UPDATED", eStocktakeStatus.Updated)
+        Dim lEntryCompletedID As Long = clsParamVar.GetID(typConnection, "STOCKTAKE_STATUS", eStocktakeStatus.EntryCompleted, ManageParameters.ReturnTypes.NumField1)
+        Dim lUpdatedID As Long = clsParamVar.GetID(typConnection, "STOCKTAKE_STATUS", eStocktakeStatus.Updated, ManageParameters.ReturnTypes.NumField1)
         Dim lIDs(3) As Long
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description]) VALUES ('WH1', 'Counted warehouse')"))
@@ -126,7 +126,7 @@ Public Class StockPostingTests
     Public Sub AStoragePeriodsSnapshotRollsEachBinBackThroughLaterMovementsAndCountsItsPallets()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPalletUOMID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PALLET", 1)
-        Dim lVirtualID As Long = TestDatabase.AddParam(typConnection, "STORAGE_CALC_TYPE", "VIRTUAL", eStorageCalcType.VirtualPalletByProductBin)
+        Dim lVirtualID As Long = clsParamVar.GetID(typConnection, "STORAGE_CALC_TYPE", eStorageCalcType.VirtualPalletByProductBin, ManageParameters.ReturnTypes.NumField1)
         Dim lPrincipalID, lProductID As Long
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([StorageCalcMethodID]) VALUES (@MethodID)", New Hashtable From {{"@MethodID", lVirtualID}}))

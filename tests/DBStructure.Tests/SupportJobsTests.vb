@@ -25,9 +25,9 @@ Public Class SupportJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lOpenID As Long = TestDatabase.AddParam(typConnection, "CRM_STATUS", "OPEN", 0)
         Dim lClosedID As Long = TestDatabase.AddParam(typConnection, "CRM_STATUS", "CLOSED", 1)
-        Dim lInvoiceRefID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lInvoiceRefID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lRescheduledID As Long = TestDatabase.AddParam(typConnection, "TASKPREVFOLLMONTH", "RESCHEDULED", eTaskPrevFollMonth.RunAsRescheduled)
-        Dim lMailTypeID As Long = TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice)
+        Dim lMailTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lRunTypeID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
 
         Dim objCRM As New clsCRM_StatusVariables(typConnection)
@@ -36,7 +36,7 @@ Public Class SupportJobsTests
 
         Assert.Equal({lOpenID, lClosedID}, {objCRM.lStatusID_Open, objCRM.lStatusID_Closed})
         Assert.Equal(lInvoiceRefID, objDocRef.lDebtorInvoice)
-        Assert.Equal("DINV", objDocRef.GetDocumentRefType(eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.Description, typConnection))
+        Assert.Equal("Debtor invoice", objDocRef.GetDocumentRefType(eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.Description, typConnection))
         Assert.Equal(lRescheduledID, clsTaskPrevFollMonthVar.GetID(eTaskPrevFollMonth.RunAsRescheduled, typConnection))
         Assert.Equal(eTaskPrevFollMonth.RunAsRescheduled, clsTaskPrevFollMonthVar.GetEnumValue(lRescheduledID, typConnection))
         Assert.Equal("RESCHEDULED", clsTaskPrevFollMonthVar.GetData(lRescheduledID, ManageParameters.ReturnTypes.Description, typConnection))

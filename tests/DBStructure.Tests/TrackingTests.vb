@@ -1,13 +1,6 @@
 ''' <summary>Transport tracking: consignments' planning rows put onto manifests, manifest lines' status changes queued and consolidated, and the jobs a GPS system reports, on the stand-in database.</summary>
 Public Class TrackingTests
 
-    ''' <summary>A TRACKING_STATUS row whose NumField1 holds the status's number; returns its ID.</summary>
-    Private Shared Function SeedStatus(ByVal typConnection As clsConnectionVars, ByVal sCode As String, ByVal eStatus As e_TrackingStatus) As Long
-        Dim colParameters As New Hashtable From {{"@Code", sCode}, {"@Number", CInt(eStatus)}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRACKING_STATUS', @Code, @Code, @Number)", colParameters))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
     ''' <summary>A consignment with one planning row; returns the planning row's ID.</summary>
     Private Shared Function SeedPlanning(ByVal typConnection As clsConnectionVars, ByVal sNumber As String, ByVal lStatusID As Long, ByVal iInActual As Integer, ByRef lConsignmentID As Long) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
@@ -31,8 +24,8 @@ Public Class TrackingTests
     <Fact>
     Public Sub PickupConsignmentPutOnManifestIsScheduled()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPickupID As Long = SeedStatus(typConnection, "PICKUP", e_TrackingStatus.Pickup)
-        Dim lScheduledID As Long = SeedStatus(typConnection, "SCHEDULED", e_TrackingStatus.Scheduled)
+        Dim lPickupID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Pickup, ManageParameters.ReturnTypes.NumField1)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Scheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long
         Dim lPlanningID As Long = SeedPlanning(typConnection, "CN000001", lPickupID, 0, lConsignmentID)
         Dim lManifestID As Long = NewManifest(typConnection)
@@ -56,7 +49,7 @@ Public Class TrackingTests
     <Fact>
     Public Sub DeliveryItemGoesOnOnceAndTakesItsSlot()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lActiveID As Long = SeedStatus(typConnection, "ACTIVE", e_TrackingStatus.Active)
+        Dim lActiveID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Active, ManageParameters.ReturnTypes.NumField1)
         Dim typParams As New clsTrackingParams(typConnection)
         Dim lFirstConsignmentID, lSecondConsignmentID As Long
         Dim lFirstID As Long = SeedPlanning(typConnection, "CN000001", lActiveID, 1, lFirstConsignmentID)
@@ -82,11 +75,10 @@ Public Class TrackingTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [ML_Messages] ([LanguageID], [Code], [Message]) VALUES (1, 'TrackAndTrace_Depot', 'At {0}'), (1, 'TrackAndTrace_InTransit', 'In transit to {0}'), (1, 'TrackAndTrace_Delivered', 'Delivered')"))
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRACKING_LOCATION', 'DEPOT', 'Depot', 3)"))
-        Dim lDepotLocationID As Long = dbc.Identity
-        Dim lReadyID As Long = SeedStatus(typConnection, "READY", e_TrackingStatus.Ready)
-        Dim lActiveID As Long = SeedStatus(typConnection, "ACTIVE", e_TrackingStatus.Active)
-        Dim lDeliveredID As Long = SeedStatus(typConnection, "DELIVERED", e_TrackingStatus.Delivered)
+        Dim lDepotLocationID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.NumField1)
+        Dim lReadyID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Ready, ManageParameters.ReturnTypes.NumField1)
+        Dim lActiveID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Active, ManageParameters.ReturnTypes.NumField1)
+        Dim lDeliveredID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Delivered, ManageParameters.ReturnTypes.NumField1)
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'SYDNEY')"))
         Dim lSydneyID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'MELBOURNE DEPOT')"))
@@ -116,8 +108,7 @@ Public Class TrackingTests
     <Fact>
     Public Sub ManifestIsEmptiedOnlyWhileNothingOnItHasMoved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPickupID As Long = SeedStatus(typConnection, "PICKUP", e_TrackingStatus.Pickup)
-        SeedStatus(typConnection, "SCHEDULED", e_TrackingStatus.Scheduled)
+        Dim lPickupID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Pickup, ManageParameters.ReturnTypes.NumField1)
         Dim typParams As New clsTrackingParams(typConnection)
         Dim lFirstConsignmentID, lSecondConsignmentID As Long
         Dim lFirstID As Long = SeedPlanning(typConnection, "CN000001", lPickupID, 0, lFirstConsignmentID)
@@ -173,7 +164,7 @@ Public Class TrackingTests
     Public Sub ManifestLinesNewStatusIsConsolidatedAConsignmentAtATime()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Dim lDeliveredID As Long = SeedStatus(typConnection, "DELIVERED", e_TrackingStatus.Delivered)
+        Dim lDeliveredID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Delivered, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long
         SeedPlanning(typConnection, "CN000001", lDeliveredID, 1, lConsignmentID)
         Dim lManifestID As Long = NewManifest(typConnection)

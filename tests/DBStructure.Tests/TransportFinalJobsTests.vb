@@ -4,8 +4,8 @@ Public Class TransportFinalJobsTests
     <Fact>
     Public Sub DateConfirmedOutsideTheManifestTakesTheOrdersPickupLineOffAndMovesItsDates()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed))
-        Dim lPickupStatusID As Long = TestDatabase.AddParam(typConnection, "TRACKING_STATUS", "PICKUP", CInt(e_TrackingStatus.Pickup))
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed), ManageParameters.ReturnTypes.NumField1)
+        Dim lPickupStatusID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", CInt(e_TrackingStatus.Pickup), ManageParameters.ReturnTypes.NumField1)
         Dim lManifestID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([BulkSlipPrintNeededFlag]) VALUES (0)")
         Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions], [DeliveryDate]) VALUES ('CN000001', '', @p0)", #3/9/2026#)
         Dim lOrderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [ConsignmentID], [DeliveryDate]) VALUES ('SO1', '00', @p0, @p1)", lConsignmentID, #3/9/2026#)

@@ -14,14 +14,8 @@ Public Class TransportJobsMoreTests
     Public Sub ManifestConsignmentsAreGroupedByReceiverOntoTheirOpenParent()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The statuses of an open consolidated parent, with their codes.
-        Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
-        For Each eFin In {eConsignFinStatus.Priced, eConsignFinStatus.Ready, eConsignFinStatus.Invoiced}
-            TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", eFin.ToString.ToUpper, eFin)
-        Next
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
-        For Each eOper In {eConsignOperStatus.Entered, eConsignOperStatus.Delivered}
-            TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", eOper.ToString.ToUpper, eOper)
-        Next
+        Dim lFinEnteredID As Long = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
         ' Receiver 21 has an open parent on manifest 9.
         Dim lParentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [IsConsolidatedParent], [FinancialStatusID], [PhysicalStatusID], [ReceiverID]) VALUES ('CN-P', 1, @p0, @p1, 21)", lFinEnteredID, lConfirmedID)
         Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [ManifestType]) VALUES (9, @p0, @p1)", lParentID, CInt(e_ManifestType.Delivery))
@@ -192,8 +186,8 @@ Public Class TransportJobsMoreTests
         Dim fldStatuses As Reflection.FieldInfo = GetType(clsSubcontractorPaymentStatusVar).GetField("dtvDataview", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         fldStatuses.SetValue(Nothing, Nothing)
         Try
-            Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", "ENTERED", eSubcontractorPaymentStatus.Entered)
-            Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", "CANCELLED", eSubcontractorPaymentStatus.Cancelled)
+            Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", eSubcontractorPaymentStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+            Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", eSubcontractorPaymentStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
             For Each lInvoiceID As Long In {70, 70, 71}
                 Add(typConnection, "INSERT INTO [SubcontractorPaymentHeader] ([InvoiceID], [StatusID]) VALUES (@p0, @p1)", lInvoiceID, lEnteredID)
             Next
@@ -236,8 +230,8 @@ Public Class TransportJobsMoreTests
     <Fact>
     Public Sub ReadyConsignmentsAreGroupedByReceiverOntoTodaysOpenParent()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
-        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "ENTERED", eConsignOperStatus.Entered)
+        Dim lFinEnteredID As Long = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         ' Receiver 21's open parent was entered today, receiver 22's yesterday.
         Dim sParent As String = "INSERT INTO [TMS_Consignment] ([Consignment_Number], [IsConsolidatedParent], [FinancialStatusID], [PhysicalStatusID], [ReceiverID], [DateEntered]) VALUES (@p0, 1, @p1, @p2, @p3, @p4)"
         Dim lParentID As Long = Add(typConnection, sParent, "CN-P21", lFinEnteredID, lEnteredID, 21, Now)
@@ -288,10 +282,10 @@ Public Class TransportJobsMoreTests
         ' The consignment statuses are kept for the whole process; they are read afresh from this database, and dropped after.
         TransportJobsTests.ClearStatusLists()
         Try
-            Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
-            Dim lFinCancelledID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "CANCELLED", eConsignFinStatus.Cancelled)
-            Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
-            Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CANCELLED", eConsignOperStatus.Cancelled)
+            Dim lFinEnteredID As Long = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+            Dim lFinCancelledID As Long = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
+            Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
+            Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
             Dim typStatuses As New clsConsignmentStatusVar(typConnection)
             ' A confirmed parent with its two children, and an item that points at a child's item.
             Dim sConsignment As String = "INSERT INTO [TMS_Consignment] ([Consignment_Number], [IsConsolidatedParent], [IsConsolidatedChild], [ConsolidatedParentID], [FinancialStatusID], [PhysicalStatusID], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, '', '', '', '', '')"

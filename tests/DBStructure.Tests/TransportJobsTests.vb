@@ -10,11 +10,6 @@ Public Class TransportJobsTests
         Return typConnection.dbcConnector.Identity()
     End Function
 
-    ''' <summary>A status or scan action row: the code reads its number from Value in some places and NumField1 in others.</summary>
-    Private Shared Function AddCode(typConnection As clsConnectionVars, sParam As String, sCode As String, iNumber As Integer) As Long
-        Return Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES (@p0, @p1, @p1, @p2, @p3)", sParam, sCode, iNumber.ToString, iNumber)
-    End Function
-
     Private Shared Function Rows(typConnection As clsConnectionVars, sSQL As String) As String
         Return String.Join(";", typConnection.dbcConnector.GetDataTable(sSQL).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
     End Function
@@ -30,12 +25,12 @@ Public Class TransportJobsTests
                    lManifestID, lConsignmentID, lItemID, CInt(e_ManifestType.Pickup), lScheduledID, lPlanningID)
     End Function
 
-    ''' <summary>The tracking statuses a pickup passes through; returns their IDs.</summary>
+    ''' <summary>The shipped tracking statuses a pickup passes through; returns their IDs.</summary>
     Private Shared Function AddTrackingStatuses(typConnection As clsConnectionVars) As Dictionary(Of e_TrackingStatus, Long)
         Dim dicStatus As New Dictionary(Of e_TrackingStatus, Long)
         For Each eStatus In {e_TrackingStatus.Pickup, e_TrackingStatus.Proposed, e_TrackingStatus.Ready, e_TrackingStatus.Notified, e_TrackingStatus.Active, e_TrackingStatus.Completed, e_TrackingStatus.Scheduled,
                              e_TrackingStatus.UnableToPickup, e_TrackingStatus.PickedUp, e_TrackingStatus.PickupInProgress, e_TrackingStatus.OnManifestUTP}
-            dicStatus(eStatus) = AddCode(typConnection, "TRACKING_STATUS", eStatus.ToString, eStatus)
+            dicStatus(eStatus) = clsParamVar.GetID(typConnection, "TRACKING_STATUS", eStatus, ManageParameters.ReturnTypes.NumField1)
         Next
         Return dicStatus
     End Function
@@ -43,10 +38,10 @@ Public Class TransportJobsTests
     <Fact>
     Public Sub DevicePickupsMoveTheirLinesOnAndLogTheScansForTheDriversUser()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lDepotID As Long = TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
+        Dim lDepotID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.NumField1)
         Dim dicStatus As Dictionary(Of e_TrackingStatus, Long) = AddTrackingStatuses(typConnection)
-        Dim lPickedUpScanID As Long = AddCode(typConnection, "BARCODE_SCAN_ACTION", "PICKEDUP", eBarcodeScanAction.PickedUp)
-        Dim lNotPickedUpScanID As Long = AddCode(typConnection, "BARCODE_SCAN_ACTION", "NOTPICKEDUP", eBarcodeScanAction.NotPickedUp)
+        Dim lPickedUpScanID As Long = clsParamVar.GetID(typConnection, "BARCODE_SCAN_ACTION", eBarcodeScanAction.PickedUp, ManageParameters.ReturnTypes.NumField1)
+        Dim lNotPickedUpScanID As Long = clsParamVar.GetID(typConnection, "BARCODE_SCAN_ACTION", eBarcodeScanAction.NotPickedUp, ManageParameters.ReturnTypes.NumField1)
         Dim lClosedID As Long = TestDatabase.AddParam(typConnection, "PDA_NOT_PICKEDUP_REASON", "CLOSED", 1)
         ' Driver 5 has an inactive user and an active one; the active one is taken.
         Add(typConnection, "INSERT INTO [User] ([Username], [DriverID], [Active]) VALUES ('old', 5, 0)")
@@ -102,9 +97,7 @@ Public Class TransportJobsTests
         fldDefaults.SetValue(Nothing, Nothing)
         Try
             ProductTests.AddPreference(typConnection, "CONSIGNMENT", "USE_ACTUAL_PICKUP_DELIVERY_DATES", clsYesNoVar.Yes(typConnection))
-            TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
             Dim dicStatus As Dictionary(Of e_TrackingStatus, Long) = AddTrackingStatuses(typConnection)
-            AddCode(typConnection, "BARCODE_SCAN_ACTION", "PICKEDUP", eBarcodeScanAction.PickedUp)
             Dim lManifestID As Long = Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DriverID], [FromDepotID], [ToDepotID]) VALUES ('M1', 5, 2, 4)")
             Dim lItemID, lPlanningID As Long
             Dim lLineID As Long = AddPickup(typConnection, "CN000001", lManifestID, dicStatus(e_TrackingStatus.Scheduled), lItemID, lPlanningID)
@@ -128,7 +121,6 @@ Public Class TransportJobsTests
     <Fact>
     Public Sub RejectedDevicePickupIsTakenOffTheManifestAndWaitsForPickupAgain()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
         Dim dicStatus As Dictionary(Of e_TrackingStatus, Long) = AddTrackingStatuses(typConnection)
         Dim lRefusedID As Long = TestDatabase.AddParam(typConnection, "PDA_REJECT_PICKUP_REASON", "REFUSED", 1)
         Add(typConnection, "INSERT INTO [User] ([Username], [DriverID]) VALUES ('driver', 5)")
@@ -261,23 +253,23 @@ Public Class TransportJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ClearStatusLists()
         Try
-            Dim lInvoicedID As Long = TestDatabase.AddParam(typConnection, "CONSIGNMENT_CREDIT_STATUS", "INVOICED", e_ConsignCreditStatus.Invoiced)
-            Dim lPricedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "PRICED", eConsignFinStatus.Priced)
-            Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CANCELLED", eConsignOperStatus.Cancelled)
-            Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
-            Dim lAreaID As Long = TestDatabase.AddParam(typConnection, "ROUTE_CODE_LINE_TYPE", "AREA", RouteTypeEnum.Area)
-            Dim lPaymentCancelledID As Long = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", "CANCELLED", eSubcontractorPaymentStatus.Cancelled)
-            Dim lPickupID As Long = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_WORKING_TYPE", "PICKUP", eSubcontractorWorkingType.Pickup)
-            Dim lDeliveryID As Long = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_WORKING_TYPE", "DELIVERY", eSubcontractorWorkingType.Delivery)
+            Dim lInvoicedID As Long = clsParamVar.GetID(typConnection, "CONSIGNMENT_CREDIT_STATUS", e_ConsignCreditStatus.Invoiced, ManageParameters.ReturnTypes.NumField1)
+            Dim lPricedID As Long = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Priced, ManageParameters.ReturnTypes.NumField1)
+            Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
+            Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
+            Dim lAreaID As Long = clsParamVar.GetID(typConnection, "ROUTE_CODE_LINE_TYPE", RouteTypeEnum.Area, ManageParameters.ReturnTypes.NumField1)
+            Dim lPaymentCancelledID As Long = clsParamVar.GetID(typConnection, "SUBCONTRACTOR_PAYMENT_STATUS", eSubcontractorPaymentStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
+            Dim lPickupID As Long = clsParamVar.GetID(typConnection, "SUBCONTRACTOR_WORKING_TYPE", eSubcontractorWorkingType.Pickup, ManageParameters.ReturnTypes.NumField1)
+            Dim lDeliveryID As Long = clsParamVar.GetID(typConnection, "SUBCONTRACTOR_WORKING_TYPE", eSubcontractorWorkingType.Delivery, ManageParameters.ReturnTypes.NumField1)
 
             Assert.Equal(lInvoicedID.ToString, clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.Invoiced, typConnection, ManageParameters.ReturnTypes.ID))
-            Assert.Equal("INVOICED", clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.Invoiced, typConnection))
+            Assert.Equal("Invoiced", clsConsignCreditStatusVar.GetData(e_ConsignCreditStatus.Invoiced, typConnection))
             Assert.Equal(lPricedID.ToString, clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Priced, ManageParameters.ReturnTypes.ID, typConnection))
-            Assert.Equal("", clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.Invoiced, ManageParameters.ReturnTypes.ID, typConnection))
+            Assert.Equal("", clsConsignmentFinancialStatusVar.GetValue(eConsignFinStatus.NoChange, ManageParameters.ReturnTypes.ID, typConnection))
             Dim typStatus As New clsConsignmentStatusVar(typConnection)
             Assert.Equal(lCancelledID, clsConsignmentStatusVar.StatusID_Cancelled)
             Assert.Equal(eConsignOperStatus.Confirmed, clsConsignmentStatusVar.GetEnumValue(lConfirmedID, typConnection))
-            Assert.Equal("CONFIRMED", clsConsignmentStatusVar.GetValue(eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.Description, typConnection))
+            Assert.Equal("Confirmed", clsConsignmentStatusVar.GetValue(eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.Description, typConnection))
             Assert.Equal(lAreaID.ToString, clsRouteTypeVar.GetValue(RouteTypeEnum.Area, typConnection))
             Dim typPayment As New clsSubcontractorPaymentStatusVar(typConnection)
             Assert.Equal(lPaymentCancelledID.ToString, clsSubcontractorPaymentStatusVar.GetValue(eSubcontractorPaymentStatus.Cancelled, ManageParameters.ReturnTypes.ID, typConnection))

@@ -19,8 +19,8 @@ Public Class TransportLastJobsTests
     <Fact>
     Public Sub ConsignmentsItemsStillAtADepotAreListedForTheManifestWithItsDepotsAndDebtor()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lDepotID As Long = TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
-        Dim lReceiverID As Long = TestDatabase.AddParam(typConnection, "TRACKING_LOCATION", "RECEIVER", e_LocationReferenceType.Destination)
+        Dim lDepotID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.NumField1)
+        Dim lReceiverID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Destination, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [PickupDepotID], [DeliveryDepotID], [DebtorID]) VALUES ('CN000001', 4, 7, 9)")
         Dim lOtherID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000002')")
         ' Item 11 is in at the depot, 12 is due in there; 13 has left, 14 is due in and out, 15 is due at the receiver, 16 is another consignment's.
@@ -43,7 +43,7 @@ Public Class TransportLastJobsTests
     <Fact>
     Public Sub DateConfirmedWithinTheManifestMovesTheOrderAndConsignmentAndTheConfirmationIsLaterDeletedWithItsLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed))
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed), ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions], [DeliveryDate]) VALUES ('CN000001', '', @p0)", #3/9/2026#)
         Dim lOrderID As Long = Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [ConsignmentID], [DeliveryDate]) VALUES ('SO1', '00', @p0, @p1)", lConsignmentID, #3/9/2026#)
         Dim typConfirmation As New cls_TMS_PreDeliveryConfirmation With {.SenderReceiverID = 3, .ManifestID = 5, .ManifestStartDate = #3/10/2026#, .ManifestFinishDate = #3/14/2026#, .BookedWith = "Jo", .Lines = New List(Of cls_TMS_PreDeliveryConfirmationLine)}

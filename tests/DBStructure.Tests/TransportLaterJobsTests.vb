@@ -59,8 +59,8 @@ Partial Public Class TransportLaterJobsTests
         Try
             Dim lDriverID As Long
             Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
-            Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
-            Dim lReasonID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "MAXWORK", eFatigueReason.OverMaxWorkHours)
+            Dim lStandardID As Long = clsParamVar.GetID(typConnection, "FATIGUE_SCHEME", eFatigueScheme.STD, ManageParameters.ReturnTypes.NumField1)
+            Dim lReasonID As Long = clsParamVar.GetID(typConnection, "FATIGUE_REASON", eFatigueReason.OverMaxWorkHours, ManageParameters.ReturnTypes.NumField1)
             TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
             Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
             Dim typEdited As New cls_TMS_WorkDiary With {.DriverID = lDriverID, .DiaryDate = #2026-03-02#, .TimeZoneID = lTimeZoneID}
@@ -88,8 +88,8 @@ Partial Public Class TransportLaterJobsTests
         Try
             Dim lDriverID As Long
             Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
-            Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
-            Dim lReasonID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_REASON", "MAXWORK", eFatigueReason.OverMaxWorkHours)
+            Dim lStandardID As Long = clsParamVar.GetID(typConnection, "FATIGUE_SCHEME", eFatigueScheme.STD, ManageParameters.ReturnTypes.NumField1)
+            Dim lReasonID As Long = clsParamVar.GetID(typConnection, "FATIGUE_REASON", eFatigueReason.OverMaxWorkHours, ManageParameters.ReturnTypes.NumField1)
             TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
             Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
             ' The driver's time comes from the home depot.
@@ -122,7 +122,7 @@ Partial Public Class TransportLaterJobsTests
     Public Sub CorrectedOdometerReadingConfirmsTheLaterReadingsItNowPrecedesAndMovesTheFleetOn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "FLEET", "Fleet", "FleetNo", "T")
-        Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
+        Dim lManualID As Long = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", eOdomReadingType.OdometerInstall, ManageParameters.ReturnTypes.NumField1)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
         For Each oReading In {({3, 1600}), ({5, 1500})}
@@ -150,7 +150,7 @@ Partial Public Class TransportLaterJobsTests
     Public Sub ManifestLinesAreMarkedNotifiedOnlyFromScheduledAndTakeTheirGPSStatusAndChargeMethod()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' TRACKING_STATUS keeps its number in NumField1: 1 and 15 may be notified, 4 is notified, 2 has gone on.
-        Dim lstStatusIDs As List(Of Long) = {1, 15, 4, 2}.Select(Function(i) TestDatabase.AddParam(typConnection, "TRACKING_STATUS", "S" & i, i)).ToList()
+        Dim lstStatusIDs As List(Of Long) = {1, 15, 4, 2}.Select(Function(i) clsParamVar.GetID(typConnection, "TRACKING_STATUS", i, ManageParameters.ReturnTypes.NumField1)).ToList()
         Dim lstLineIDs As List(Of Long) = {0, 1, 3}.Select(Function(i) AddManifestLine(typConnection, "CN1-" & i, lstStatusIDs(i))).ToList()
 
         Assert.True(clsManifestLine.SetLineToNotified(lstLineIDs, typConnection))
@@ -280,7 +280,7 @@ Partial Public Class TransportLaterJobsTests
         Dim lMobileTypeID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "MOBILE", 2)
         Dim lstTypeIDs As New List(Of Long)
         For Each eType As EnumEmailAndExportType In {EnumEmailAndExportType.ConsignPreDelivery, EnumEmailAndExportType.PreDeliveryConfirmation}
-            lstTypeIDs.Add(TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", eType.ToString.ToUpper, eType))
+            lstTypeIDs.Add(clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eType, ManageParameters.ReturnTypes.NumField1))
             Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = eType.ToString, .TemplateForID = lstTypeIDs.Last, .ReceiverTelephoneTypeID = lMobileTypeID, .Message = "Delivery on <<DATE>>"}, typConnection))
         Next
         Dim lReceiverID As Long = Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES ('BOLT', 'Bolt Traders')")

@@ -99,7 +99,7 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub PreDeliveryBookingIsChanged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", 1)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')")
         Dim typBooking As New cls_TMS_CNPreDelivery With {.BookedWith = "Jo at the dock", .ConfirmationResultID = lConfirmedID, .BookinDate = #3/12/2026#, .DateCreated = #3/10/2026#}
         typBooking.CNPreDeliveryLines.Add(New cls_TMS_CNPreDeliveryLine With {.ConsignmentID = lConsignmentID, .ConfirmedDeliveryDate = #3/12/2026#, .Notes = "Rear gate"})
@@ -213,8 +213,8 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub ContainersAreAtTheirFinalDepotOnlyWhenEachIsInAtItsReturnLocation()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lLocation3 As Long = AddCode(typConnection, "TRACKING_LOCATION", "LOC3", 3)
-        Dim lLocation8 As Long = AddCode(typConnection, "TRACKING_LOCATION", "LOC8", 8)
+        Dim lLocation3 As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 3, ManageParameters.ReturnTypes.NumField1)
+        Dim lLocation8 As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 8, ManageParameters.ReturnTypes.NumField1)
         ' A return type whose NumField1 is 1 is met at location 3, any other at location 8.
         Dim lReturn1 As Long = TestDatabase.AddParam(typConnection, "RETURN_OFFSITE_TYPE", "YARD", 1)
         Dim lReturn0 As Long = TestDatabase.AddParam(typConnection, "RETURN_OFFSITE_TYPE", "DEPOT", 0)
@@ -247,7 +247,7 @@ Partial Public Class TransportMoreJobsTests
         Dim lOrderLineID As Long = Add(typConnection, "INSERT INTO [StockOrderLine] ([StockOrderID]) VALUES (@p0)", lOrderID)
         Dim lItemID As Long = Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [StockOrderLineID]) VALUES (@p0, @p1)", lLineID, lOrderLineID)
         Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID], [ManifestType]) VALUES (@p0, @p1, @p2, @p3)", lManifestID, lConsignmentID, lItemID, CInt(e_ManifestType.Pickup))
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", clsPreDeliveryConfirmation.enumResult.DateConfirmed)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", clsPreDeliveryConfirmation.enumResult.DateConfirmed, ManageParameters.ReturnTypes.NumField1)
         Dim lConfirmationID As Long = Add(typConnection, "INSERT INTO [TMS_PreDeliveryConfirmation] ([SenderReceiverID], [ManifestID]) VALUES (@p0, @p1)", lSenderID, lManifestID)
         Dim sDocuments As String = ""
 
@@ -263,8 +263,8 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub ItemLinesAreSavedWithTheirTrackingAndANewOneTakesItsContainer()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lDepotTypeID As Long = AddCode(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
-        Dim lScheduledID As Long = AddCode(typConnection, "TRACKING_STATUS", "SCHEDULED", 3)
+        Dim lDepotTypeID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.NumField1)
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", 3, ManageParameters.ReturnTypes.NumField1)
         Dim lLineID As Long = Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID]) VALUES (11)")
         Dim lOldID As Long = Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Weight], [Barcode]) VALUES (@p0, 1, 5, 'CN1-1')", lLineID)
         Dim typOld As cls_TMS_CNItemLine = clsCNItemLine.GetTMS_CNItemLine(lOldID, typConnection)
@@ -287,7 +287,7 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub VehiclesItemForAttentionIsRescheduled()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lOpenID As Long = TestDatabase.AddParam(typConnection, "REPAIRS_ITEM_STATUS", "OPEN", 0)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "REPAIRS_ITEM_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsTMS_ItemForAttention.InsertTMS_ItemForAttention(New cls_TMS_ItemForAttention With {.FleetID = 3, .EnteredDate = #3/2/2026#, .RequiredDate = #3/9/2026#, .ItemDesc = "Brake light", .StatusID = lOpenID}, typConnection))
         Dim typItem As cls_TMS_ItemForAttention = clsTMS_ItemForAttention.GetTMS_ItemForAttention(" WHERE [FleetID] = 3", typConnection)
 

@@ -10,11 +10,6 @@ Partial Public Class TransportMoreJobsTests
         Return typConnection.dbcConnector.Identity()
     End Function
 
-    ''' <summary>A parameter row whose number is both its Value and its NumField1 (the code reads either).</summary>
-    Private Shared Function AddCode(typConnection As clsConnectionVars, sParam As String, sCode As String, iNumber As Integer) As Long
-        Return Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES (@p0, @p1, @p1, @p2, @p3)", sParam, sCode, iNumber.ToString, iNumber)
-    End Function
-
     Private Shared Function Rows(typConnection As clsConnectionVars, sSQL As String) As String
         Return String.Join(";", typConnection.dbcConnector.GetDataTable(sSQL).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
     End Function
@@ -119,7 +114,7 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub ConsignmentsItemsAreAllAtADepotOnlyWhenEachHasArrivedOrBeenDelivered()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lDepotTypeID As Long = AddCode(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
+        Dim lDepotTypeID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')")
         Dim lLineID As Long = Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID]) VALUES (@p0)", lConsignmentID)
         Dim lItems As Long() = {1, 2}.Select(Function(i) Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo]) VALUES (@p0, @p1)", lLineID, i)).ToArray()
@@ -179,7 +174,7 @@ Partial Public Class TransportMoreJobsTests
     <Fact>
     Public Sub ConsignmentKnowsItsTotalsItsFinalDepotAndItsLocalDeliveryManifest()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lDepotTypeID As Long = AddCode(typConnection, "TRACKING_LOCATION", "DEPOT", e_LocationReferenceType.Warehouse_Depot)
+        Dim lDepotTypeID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.NumField1)
         Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN000001')")
         Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Items], [Pallets], [Weight], [Cubic]) VALUES (@p0, 4, 2, 100, 1.5)", lConsignmentID)
         Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Items], [Pallets], [Weight], [Cubic]) VALUES (@p0, 3, 0, 20, 0.25)", lConsignmentID)
@@ -232,7 +227,7 @@ Partial Public Class TransportMoreJobsTests
         Dim lOrderLineID As Long = Add(typConnection, "INSERT INTO [CustomerOrderLine] ([CustomerOrderID]) VALUES (@p0)", lOrderID)
         Dim lItemID As Long = Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [CustomerOrderLineID]) VALUES (@p0, @p1)", lLineID, lOrderLineID)
         Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [CNItemLineID], [ManifestType]) VALUES (@p0, @p1, @p2, @p3)", lManifestID, lConsignmentID, lItemID, CInt(e_ManifestType.BackLoad_Order_NB_Delivery))
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", clsPreDeliveryConfirmation.enumResult.DateConfirmed)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", clsPreDeliveryConfirmation.enumResult.DateConfirmed, ManageParameters.ReturnTypes.NumField1)
         Dim lConfirmationID As Long = Add(typConnection, "INSERT INTO [TMS_PreDeliveryConfirmation] ([SenderReceiverID], [ManifestID]) VALUES (@p0, @p1)", lReceiverID, lManifestID)
         Dim sConfirm As String = "INSERT INTO [TMS_PreDeliveryConfirmationLine] ([PreDeliveryConfirmationID], [ReferenceTableID], [ReferenceTableTypeID], [ConfirmResultID], [ConfirmedDeliveryDate], [DateCreated]) VALUES (@p0, @p1, 1, @p2, @p3, @p4)"
         Dim sOrders As String = ""

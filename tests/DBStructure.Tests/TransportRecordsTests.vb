@@ -109,8 +109,7 @@ Public Class TransportRecordsTests
     <Fact>
     Public Sub DocumentsPalletExchangesReplaceItsEarlierOnes()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lSalesOrderTypeID As Long = TestDatabase.AddParam(typConnection, "PALLET_TRACK_REFERENCE_TYPE", "SO", ePalletTrackingReferenceType.SalesOrder)
-        TestDatabase.AddParam(typConnection, "PALLET_TRACK_REFERENCE_TYPE", "PO", ePalletTrackingReferenceType.PurchaseOrder)
+        Dim lSalesOrderTypeID As Long = clsParamVar.GetID(typConnection, "PALLET_TRACK_REFERENCE_TYPE", ePalletTrackingReferenceType.SalesOrder, ManageParameters.ReturnTypes.NumField1)
         Dim lstFirst As New List(Of cls_WMS_PalletTracking) From {New cls_WMS_PalletTracking With {.PalletTypeID = 3, .QtyOut = 4}, New cls_WMS_PalletTracking With {.PalletTypeID = 4, .QtyOut = 1}}
         Assert.True(clsPalletTracking.SaveDocumentPalletTrackingRecords(ePalletTrackingReferenceType.SalesOrder, 90, lstFirst, typConnection))
         ' Saved again with one exchange: the document keeps that one alone.
@@ -257,12 +256,13 @@ Public Class TransportRecordsTests
             ' The next-job alert: its recipients are the consignment's receiver (the type's Value names that statement), and its template.
             Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsNextJobReceiver', @p0, '', 0, GETDATE(), 0, 0, 0, 0, '', 'Next job receiver')",
                                            "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
-            Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EXPORT_MAILING_TYPE', 'NEXTJOB', 'Next job', @p0, @p1)", EnumEmailAndExportType.Consignment_NextJob_Alert, lStatementID.ToString)
+            Add(typConnection, "UPDATE [Param] SET [Value] = @p1 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0", EnumEmailAndExportType.Consignment_NextJob_Alert, lStatementID.ToString)
+            Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Consignment_NextJob_Alert, ManageParameters.ReturnTypes.NumField1)
             TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
             Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
             Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Next job", .TemplateForID = lTypeID, .Message = "Your driver is on the way"}, typConnection))
             ' Manifest 9: the first stop is delivered, the second (consignment 21) is next.
-            Dim lDeliveredID As Long = TestDatabase.AddParam(typConnection, "TRACKING_STATUS", "DELIVERED", 6)
+            Dim lDeliveredID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", 6, ManageParameters.ReturnTypes.NumField1)
             Dim lConsignmentIDs As New List(Of Long)
             For Each sPhone As String In {"0400 000 001", "0400 000 002"}
                 lConsignmentIDs.Add(Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverTelephoneNo]) VALUES (@p0, @p0)", sPhone))

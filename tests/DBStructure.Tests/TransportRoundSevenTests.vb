@@ -61,7 +61,7 @@ Public Class TransportRoundSevenTests
             Dim lFrom As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
             Dim lTo As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')")
             Dim lManifestID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered], [EstStartDateTime], [EstFinishDateTime], [FromDepotID], [ToDepotID], [StatusID]) VALUES ('M100', '2026-08-03', '2026-08-03T06:00:00', '2026-08-03T18:00:00', @p0, @p1, @p2)",
-                                                                 lFrom, lTo, TestDatabase.AddParam(typConnection, "MANIFEST_STATUS", "UNLOADED", e_ManifestStatus.Unloaded))
+                                                                 lFrom, lTo, clsParamVar.GetID(typConnection, "MANIFEST_STATUS", e_ManifestStatus.Unloaded, ManageParameters.ReturnTypes.NumField1))
             Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [SenderName], [ReceiverName], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN100', '', 'Acme Foods', 'Corner Store', '', '', '', '', '')")
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (@p0, @p1)", lManifestID, lConsignmentID)
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Description], [Items], [Weight]) VALUES (@p0, 'Cartons', 3, 40)", lConsignmentID)

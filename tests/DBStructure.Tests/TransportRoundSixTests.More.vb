@@ -5,8 +5,7 @@ Partial Class TransportRoundSixTests
     <Fact>
     Public Sub ConfirmationOutsideTheManifestDeclinedByTheUserLeavesTheManifestAndSavesNothing()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed))
-        TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "MANIFEST", eRecordLockType.Manifest)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed), ManageParameters.ReturnTypes.NumField1)
         Dim lManifestID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([BulkSlipPrintNeededFlag]) VALUES (0)")
         Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions], [DeliveryDate]) VALUES ('CN000001', '', @p0)", #3/9/2026#)
         Dim lOrderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [ConsignmentID], [DeliveryDate]) VALUES ('SO1', '00', @p0, @p1)", lConsignmentID, #3/9/2026#)
@@ -50,9 +49,7 @@ Partial Class TransportRoundSixTests
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         TransportJobsTests.ClearStatusLists()
         Try
-            TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
-            TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "ENTERED", eConsignOperStatus.Entered)
-            Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
+            Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
             TestDatabase.AddAutoNumber(typConnection, "CONSOLIDATED_CONSIGNMENT", "TMS_Consignment", "Consignment_Number", "CC")
             Dim lSenderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES ('HUB', 'Hub Freight')")
             Dim lReceiverID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SenderReceiver] ([Code], [Name]) VALUES ('BOLT', 'Bolt Traders')")

@@ -17,8 +17,8 @@ Public Class TransportRoundSixTests
     Private Shared Function SeedFatigue(ByVal typConnection As clsConnectionVars, ByRef lDriverID As Long, ByVal eScheme As eFatigueScheme, ByVal typRule As cls_TMS_FatigueRule) As Long
         ForgetFatigueCaches()
         Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
-        Dim lStandardID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "STD", eFatigueScheme.STD)
-        Dim lBFMID As Long = TestDatabase.AddParam(typConnection, "FATIGUE_SCHEME", "BFM", eFatigueScheme.BFM)
+        Dim lStandardID As Long = clsParamVar.GetID(typConnection, "FATIGUE_SCHEME", eFatigueScheme.STD, ManageParameters.ReturnTypes.NumField1)
+        Dim lBFMID As Long = clsParamVar.GetID(typConnection, "FATIGUE_SCHEME", eFatigueScheme.BFM, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsFatigueSetup.Save_TMS_FatigueSetup(New cls_TMS_FatigueSetup With {.StartNightWorkHour = #10:00:00 PM#, .FinishNightWorkHour = #6:00:00 AM#, .StartNightRestHour = #10:00:00 PM#, .FinishNightRestHour = #8:00:00 AM#}, typConnection))
         TestDatabase.AddAutoNumber(typConnection, "FATIGUE_RULE", "TMS_FatigueRule", "RuleNo", "R")
         typRule.FatigueSchemeID = If(eScheme = eFatigueScheme.STD, lStandardID, lBFMID)
@@ -41,9 +41,6 @@ Public Class TransportRoundSixTests
         Try
             Dim lDriverID As Long
             Dim lTimeZoneID As Long = SeedFatigue(typConnection, lDriverID, eFatigueScheme.STD, New cls_TMS_FatigueRule With {.TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7})
-            For Each eType As eTripPlanBreakType In [Enum].GetValues(GetType(eTripPlanBreakType))
-                TestDatabase.AddParam(typConnection, "TRIP_PLAN_BREAK_TYPE", eType.ToString, eType)
-            Next
             Dim typResults As clsFatigueProcessor.FatigueProcessorResults = Nothing
             Dim objProcessor As New clsFatigueProcessor
             AddHandler objProcessor.TripPlanGenerated, Sub(sender, e) typResults = e
@@ -53,7 +50,7 @@ Public Class TransportRoundSixTests
 
             Assert.False(typResults.HasAborted)
             ' Twelve hours' work, the night's rest from 18:00 to 06:00, and the four hours left; each line shows "Yes" as it complies.
-            Assert.Equal("2 06:00 JourneyStart 0 Brisbane Yes;2 18:00 NightRest 12  Yes;3 10:00 Destination 0 Rockhampton Yes",
+            Assert.Equal("2 06:00 Journey start 0 Brisbane Yes;2 18:00 Night rest 12  Yes;3 10:00 Destination 0 Rockhampton Yes",
                          String.Join(";", typResults.ResultsView.Cast(Of DataRowView).Select(Function(r) CDate(r("LineTime")).ToString("d HH:mm") & " " & String.Join(" ", r("BreakTypeDesc"), r("BreakLength"), r("Location"), r("ComplyDesc")))))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
@@ -108,8 +105,7 @@ Public Class TransportRoundSixTests
     <Fact>
     Public Sub ConfirmationOutsideALockedManifestIsRefusedNamingItsHolderAndLeavesTheManifest()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "CONFIRMED", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed))
-        TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "MANIFEST", eRecordLockType.Manifest)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed), ManageParameters.ReturnTypes.NumField1)
         Dim lManifestID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([BulkSlipPrintNeededFlag]) VALUES (0)")
         Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions], [DeliveryDate]) VALUES ('CN000001', '', @p0)", #3/9/2026#)
         Dim lOrderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [ConsignmentID], [DeliveryDate]) VALUES ('SO1', '00', @p0, @p1)", lConsignmentID, #3/9/2026#)
@@ -152,8 +148,8 @@ Public Class TransportRoundSixTests
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         TransportJobsTests.ClearStatusLists()
         Try
-            Dim lFinEnteredID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
-            Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
+            Dim lFinEnteredID As Long = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", eConsignFinStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+            Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
             Dim typParent As cls_TMS_Consignment = Nothing, typChild As cls_TMS_Consignment = Nothing
             Dim lstParents As List(Of clsConsolidatedConsignmentFunction.ParentInfo) = Nothing
 
@@ -176,8 +172,6 @@ Public Class TransportRoundSixTests
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         TransportJobsTests.ClearStatusLists()
         Try
-            TestDatabase.AddParam(typConnection, "CONSIGN_FIN_STATUS", "ENTERED", eConsignFinStatus.Entered)
-            TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
             Dim typParent As cls_TMS_Consignment = Nothing, typChild As cls_TMS_Consignment = Nothing
             ConsolidateOntoOpenParent(typConnection, typParent, typChild, Nothing)
             Dim typEdited As cls_TMS_Consignment = clsConsignment.GetConsignment(typChild.ID, typConnection)

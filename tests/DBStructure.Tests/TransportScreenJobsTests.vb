@@ -17,7 +17,7 @@ Public Class TransportScreenJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The job keeps the invoice record type's ID for the process once looked up; this database's one is looked up afresh.
         clsWELNEVIKRegister.lInvCredType_Invoice = 0
-        Dim lInvoiceTypeID As Long = TestDatabase.AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", 1)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "INVOICE_RECORD_TYPE", 1, ManageParameters.ReturnTypes.NumField1)
         TestDatabase.AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", TestDatabase.AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         ' The consignment run type (a list of the schema) the job filters on, as the process has it cached.
         clsDebtorBAS_Variables.LoadData(typConnection)

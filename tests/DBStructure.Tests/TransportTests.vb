@@ -87,7 +87,7 @@ Public Class TransportTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'FLEET', 'Fleet', 'Fleet', 'FleetNo', 'T', '', 3, 1)"))
         ' Reading types keep their number in NumField1; 1 is a reading taken by hand.
-        Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
+        Dim lManualID As Long = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", eOdomReadingType.OdometerInstall, ManageParameters.ReturnTypes.NumField1)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
 
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
@@ -109,8 +109,7 @@ Public Class TransportTests
     Public Sub ReplacedOdometerCarriesTheFleetsKilometresOn()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' Reading types keep their number in NumField1: 11 an odometer fitted, 12 one taken out.
-        Dim lInstallID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "INSTALL", eOdomReadingType.OdometerInstall)
-        TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "RETIRE", eOdomReadingType.OdometerRetire)
+        Dim lInstallID As Long = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", eOdomReadingType.OdometerInstall, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T01', 'ABC123')"))
         Dim lFleetID As Long = typConnection.dbcConnector.Identity
         Dim typOdometer As New cls_TMS_Odometer With {.FleetID = lFleetID, .InstallDate = #1/5/2026#}
@@ -263,9 +262,8 @@ Public Class TransportTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "FLEET", "Fleet", "FleetNo", "T")
         TestDatabase.AddAutoNumber(typConnection, "FUEL_TRANSACTION", "TMS_FuelTransaction", "TransNumber", "F")
-        Dim lManualID As Long = TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "MANUAL", 1)
+        Dim lManualID As Long = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", eOdomReadingType.OdometerInstall, ManageParameters.ReturnTypes.NumField1)
         ' Readings taken with fuel are of the type whose NumField1 is 3.
-        TestDatabase.AddParam(typConnection, "ODOMETER_READ_TYPE", "FUEL", 3)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
         ' The caller gives each transaction its status and the cancelled status that earlier fills are checked against.

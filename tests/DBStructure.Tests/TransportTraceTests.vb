@@ -17,10 +17,6 @@ Public Class TransportTraceTests
         clsParamVar.Reset(typConnection, "MANIFEST_STATUS")
     End Sub
 
-    Private Shared Function AddManifestStatus(typConnection As clsConnectionVars, sCode As String, iStatus As Integer) As Long
-        Return Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('MANIFEST_STATUS', @p0, @p0, @p1, @p1)", sCode, iStatus.ToString())
-    End Function
-
     ''' <summary>
     ''' A proposed manifest of 2 to 3 March saved with "update document delivery dates" (UpdateTMS_Manifest, UpdateDocumentDeliveryDates,
     ''' GetManifestLinesJoinCustOrders): a consignment booked for 9 March moves to the manifest's start with its customer order; one booked
@@ -31,8 +27,7 @@ Public Class TransportTraceTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetManifestCaches(typConnection)
         Try
-            Dim lProposedID As Long = AddManifestStatus(typConnection, "PROPOSED", e_ManifestStatus.Proposed)
-            AddManifestStatus(typConnection, "COMPLETED", e_ManifestStatus.Completed)
+            Dim lProposedID As Long = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", e_ManifestStatus.Proposed, ManageParameters.ReturnTypes.NumField1)
             Dim lManifestID As Long = Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [StatusID], [EstStartDateTime], [EstFinishDateTime]) VALUES ('M0001', @p0, @p1, @p2)",
                                           lProposedID, #3/2/2026 8:00:00 AM#, #3/3/2026 5:00:00 PM#)
             Dim lLateID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [DeliveryDate]) VALUES ('CN1', @p0)", #3/9/2026#)
@@ -64,7 +59,6 @@ Public Class TransportTraceTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         clsParamVar.Reset(typConnection, "MANIFEST_STATUS")
         Try
-            AddManifestStatus(typConnection, "PROPOSED", e_ManifestStatus.Proposed)
             Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'MANIFEST', 'Manifest', 'TMS_Manifest', 'ManifestNumber', '', '', 5, 1), ('AUTO_NUMBER', 'MANIFEST_TEMPLATE', 'Manifest template', 'TMS_ManifestTemplate', 'ManifestNumber', '', '', 5, 1)")
             Dim lDepotID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
             Assert.True(clsDelivCycleSetup.InsertTMS_DelivCycleSetup(New cls_TMS_DelivCycleSetup With {.StartDate = #3/2/2026#, .NumCycleWeeks = 1}, typConnection))
@@ -94,7 +88,7 @@ Public Class TransportTraceTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         clsParamVar.Reset(typConnection, "CONSIGN_OPER_STATUS")
         Try
-            Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "CONFIRMED", eConsignOperStatus.Confirmed)
+            Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
             Assert.True(clsTMS_Container.InsertTMS_Container(New cls_TMS_Container With {.ContainerNo = "TCLU1234567"}, typConnection))
             Dim lContainerID As Long = clsTMS_Container.GetTMS_Container(" WHERE [ContainerNo] = 'TCLU1234567'", typConnection).ID
             Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True,
@@ -120,8 +114,8 @@ Public Class TransportTraceTests
         ForgetManifestCaches(typConnection)
         TransportJobsTests.ClearStatusLists()
         Try
-            Dim lProposedID As Long = AddManifestStatus(typConnection, "PROPOSED", e_ManifestStatus.Proposed)
-            Dim lNonDelivID As Long = TestDatabase.AddParam(typConnection, "CONSIGN_OPER_STATUS", "NONDELIV", eConsignOperStatus.NonDeliv)
+            Dim lProposedID As Long = clsParamVar.GetID(typConnection, "MANIFEST_STATUS", e_ManifestStatus.Proposed, ManageParameters.ReturnTypes.NumField1)
+            Dim lNonDelivID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.NonDeliv, ManageParameters.ReturnTypes.NumField1)
             Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", ._UseSuppliedConsignmentNo = True, .ExtraChargeLines = {}, .PhysicalStatusID = lNonDelivID}
             Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection), typConnection.chlHandler.GetMessageHistory())
             Dim lConsignmentID As Long = typConsignment.ID

@@ -33,8 +33,7 @@ Public Class WarehouseFinalJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dicIDs As New Dictionary(Of String, Long)
         With typConnection.dbcConnector
-            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('INTERVAL', 'WEEK', 'Weeks', 2, 1)"))
-            Dim lWeekID As Long = .Identity
+            Dim lWeekID As Long = clsParamVar.GetID(typConnection, "INTERVAL", EnumIntervalType.Week, ManageParameters.ReturnTypes.NumField1)
             For Each oRow As Object() In {New Object() {"RECENT", 2, -10}, New Object() {"LAPSED", 2, -20}, New Object() {"UNTESTED", 0, -400}}
                 Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [RcptTestInterval], [RcptTestIntervalID], [LastRcptTestDate]) VALUES (@Code, @Code, @Interval, @IntervalID, DATEADD(DAY, @Days, GETDATE()))",
                                      New Hashtable From {{"@Code", oRow(0)}, {"@Interval", oRow(1)}, {"@IntervalID", lWeekID}, {"@Days", oRow(2)}}))

@@ -7,7 +7,7 @@ Public Class WarehouseJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lCancelledID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Param] WHERE [Param] = 'STOCK_ORDER_STATUS' AND [Code] = 'CAN'").Tables(0).Rows(0)(0))
         ' A litre unit of the litres type (a unit's NumField1 holds its UOM_TYPE row).
-        Dim lLitresTypeID As Long = TestDatabase.AddParam(typConnection, "UOM_TYPE", "LTR", eUOMType.Litres)
+        Dim lLitresTypeID As Long = clsParamVar.GetID(typConnection, "UOM_TYPE", eUOMType.Litres, ManageParameters.ReturnTypes.NumField1)
         Dim lLitreID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "L", lLitresTypeID)
 
         Assert.Equal(CStr(lCancelledID), clsStockOrderStatusVar.GetValue(StockOrderStatus.Cancelled, typConnection, ManageParameters.ReturnTypes.ID))
@@ -225,7 +225,7 @@ Public Class WarehouseJobsTests
     <Fact>
     Public Sub AStocktakeOfChosenProductsCountsOnlyThemAndKeepsTheChoice()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lGeneratedID As Long = TestDatabase.AddParam(typConnection, "STOCKTAKE_STATUS", "GEN", eStocktakeStatus.Generated)
+        Dim lGeneratedID As Long = clsParamVar.GetID(typConnection, "STOCKTAKE_STATUS", eStocktakeStatus.Generated, ManageParameters.ReturnTypes.NumField1)
         TestDatabase.AddAutoNumber(typConnection, "STOCKTAKE", "Stocktake", "SnapshotNo", "ST")
         Dim lIDs(3) As Long
         With typConnection.dbcConnector

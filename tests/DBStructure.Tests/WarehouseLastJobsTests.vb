@@ -153,7 +153,7 @@ Public Class WarehouseLastJobsTests
         For Each sField As String In {"STORAGE_INTERVAL", "STORAGE_FREQUENCY"}
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', @Code, @Code, @GroupID, 1)", New Hashtable From {{"@Code", sField}, {"@GroupID", lGroupID}}))
         Next
-        Dim lMonthID As Long = TestDatabase.AddParam(typConnection, "INTERVAL", "MONTH", EnumIntervalType.Month)
+        Dim lMonthID As Long = clsParamVar.GetID(typConnection, "INTERVAL", EnumIntervalType.Month, ManageParameters.ReturnTypes.NumField1)
         clsParamVar.Reset(typConnection, "INTERVAL")
         Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "STORAGE_INTERVAL", .DefaultID = lMonthID}, typConnection))
         Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "STORAGE_FREQUENCY", .DefaultID = 2}, typConnection))

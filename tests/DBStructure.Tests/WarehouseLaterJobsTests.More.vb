@@ -132,7 +132,7 @@ Partial Public Class WarehouseLaterJobsTests
     <Fact>
     Public Sub ABatchRenameIsHeldBackWhileTheBatchIsCountedOrAssignedAndWhileTheNewBatchHoldsStock()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPickingID As Long = TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", "PICKJOB", eCustOrdPhysicalStatus.PickJobGenerated)
+        Dim lPickingID As Long = clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.PickJobGenerated, ManageParameters.ReturnTypes.NumField1)
         Dim lProductID, lBinID As Long
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('CHEESE', 'Cheese')"))

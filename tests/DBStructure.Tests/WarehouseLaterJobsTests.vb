@@ -220,7 +220,7 @@ Partial Public Class WarehouseLaterJobsTests
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
         Dim lPrefixID As Long = TestDatabase.AddParam(typConnection, "PACKAGE_NUM_PREFIX", "PAL", 0)
         Dim lEachID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [UOMID] FROM [ProdAltUOM] WHERE [ID] = " & lIDs(4)).Tables(0).Rows(0)(0))
-        Dim lPalletUnitID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PLT", TestDatabase.AddParam(typConnection, "UOM_TYPE", "PALLET", eUOMType.Pallet))
+        Dim lPalletUnitID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "PLT", clsParamVar.GetID(typConnection, "UOM_TYPE", eUOMType.Pallet, ManageParameters.ReturnTypes.NumField1))
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 10)", New Hashtable From {{"@ProductID", lIDs(3)}, {"@UOMID", lPalletUnitID}}))
             Assert.True(.ExecSQL("UPDATE [Product] SET [PackagePrefixID] = @PrefixID WHERE [ID] = @ProductID", New Hashtable From {{"@ProductID", lIDs(3)}, {"@PrefixID", lPrefixID}}))

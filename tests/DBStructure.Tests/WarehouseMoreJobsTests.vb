@@ -123,8 +123,7 @@ Public Class WarehouseMoreJobsTests
         Dim lTypeIDs(1) As Long, lUnitIDs(2) As Long
         With typConnection.dbcConnector
             For nType As Integer = 0 To 1
-                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('UOM_TYPE', @Code, @Code, @Num)", New Hashtable From {{"@Code", {"PALLET", "KG"}(nType)}, {"@Num", {eUOMType.Pallet, eUOMType.Kilogram}(nType)}}))
-                lTypeIDs(nType) = .Identity
+                lTypeIDs(nType) = clsParamVar.GetID(typConnection, "UOM_TYPE", {eUOMType.Pallet, eUOMType.Kilogram}(nType), ManageParameters.ReturnTypes.NumField1)
             Next
             For nUnit As Integer = 0 To 2
                 Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [FlagField1]) VALUES ('UNIT_OF_MEASURE', @Code, @Code, @Type, @Flag)", New Hashtable From {{"@Code", {"PAL", "KG", "CAGE"}(nUnit)}, {"@Type", {lTypeIDs(0), lTypeIDs(1), 0}(nUnit)}, {"@Flag", {0, 0, 1}(nUnit)}}))
@@ -148,8 +147,7 @@ Public Class WarehouseMoreJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lProductID As Long
         With typConnection.dbcConnector
-            Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('INTERVAL', 'WEEK', 'Weeks', @Num)", New Hashtable From {{"@Num", EnumIntervalType.Week}}))
-            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [ShelfLifeInterval], [ShelfLifeIntervalID], [ProductGroupID]) VALUES ('MILK', 'Milk', 3, @IntervalID, 12)", New Hashtable From {{"@IntervalID", .Identity}}))
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [ShelfLifeInterval], [ShelfLifeIntervalID], [ProductGroupID]) VALUES ('MILK', 'Milk', 3, @IntervalID, 12)", New Hashtable From {{"@IntervalID", clsParamVar.GetID(typConnection, "INTERVAL", EnumIntervalType.Week, ManageParameters.ReturnTypes.NumField1)}}))
             lProductID = .Identity
         End With
 
@@ -280,9 +278,6 @@ Public Class WarehouseMoreJobsTests
     <Fact>
     Public Sub AnAssetEditedKeepsItsNumberAndRecordsTheAmendment()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        For nType As Integer = 1 To 2
-            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
-        Next
         TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         Assert.True(clsAMS_Product.InsertAMS_Product(New cls_AMS_Product With {.Code = "LAPTOP", .Description = "Laptop"}, typConnection))
         Dim typAsset As New cls_AMS_Asset With {.ProductID = clsAMS_Product.GetAMS_Product(" WHERE [AMS_Product].[Code] = 'LAPTOP'", typConnection).ID, .LocationID = 3, .PurchaseDate = Today, .PurchaseCost = 1200}
@@ -329,9 +324,6 @@ Public Class WarehouseMoreJobsTests
     <Fact>
     Public Sub ASubAssetMovedToAnotherParentIsListedUnderItAlone()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        For nType As Integer = 1 To 2
-            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
-        Next
         TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
         Dim typParents() As cls_AMS_Asset = {New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today}, New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today}}

@@ -311,9 +311,6 @@ Public Class WarehouseRoundSixTests
     <Fact>
     Public Sub AnAssetMovedToAnotherParentLeavesTheOldOneAndIsNumberedUnderTheNew()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        For nType As Integer = 1 To 6
-            TestDatabase.AddParam(typConnection, "ASSET_TRANSACTION_TYPE", "T" & nType, nType)
-        Next
         TestDatabase.AddAutoNumber(typConnection, "ASSET", "AMS_Asset", "AssetNo", "AS")
         TestDatabase.AddAutoNumber(typConnection, "SUBASSET", "AMS_SubAsset", "SubAssetNo", "S")
         Dim typTruck As New cls_AMS_Asset With {.ProductID = 1, .PurchaseDate = Today, .PurchaseCost = 900}
@@ -532,7 +529,7 @@ Public Class WarehouseRoundSixTests
     Public Sub AStockOrderLeftLockedIsUnlocked()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The stock order lock type (NumField1 59, as the receipt revert routines look it up).
-        Dim lLockTypeID As Long = TestDatabase.AddParam(typConnection, "RECORD_LOCK_TYPE", "STOCK_ORDER", 59)
+        Dim lLockTypeID As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 59, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsRecordLock.LockRecord(lLockTypeID, 9L, typConnection))
         Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RecordLock]").Tables(0).Rows.Count)
 

@@ -10,8 +10,8 @@ Partial Public Class WarehouseScreenJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetBinLocationTypes()
         Try
-            Dim lStorageTypeID As Long = TestDatabase.AddParam(typConnection, "WMS_BIN_LOCATION_TYPE", "STORAGE", BinLocationType.Storage)
-            Dim lWIPTypeID As Long = TestDatabase.AddParam(typConnection, "WMS_BIN_LOCATION_TYPE", "WIP", BinLocationType.WorkInProgress)
+            Dim lStorageTypeID As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", BinLocationType.Storage, ManageParameters.ReturnTypes.NumField1)
+            Dim lWIPTypeID As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", BinLocationType.WorkInProgress, ManageParameters.ReturnTypes.NumField1)
             ' Warehouse 1 holds a storage bin and one work-in-progress bin.
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [BinTypeID]) VALUES (1, 'A01', @TypeID)", New Hashtable From {{"@TypeID", lStorageTypeID}}))
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [BinTypeID]) VALUES (1, 'WIP', @TypeID)", New Hashtable From {{"@TypeID", lWIPTypeID}}))
@@ -31,11 +31,12 @@ Partial Public Class WarehouseScreenJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetBinLocationTypes()
         Try
-            Dim lWIPTypeID As Long = TestDatabase.AddParam(typConnection, "WMS_BIN_LOCATION_TYPE", "WIP", BinLocationType.WorkInProgress, 1)
+            Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [FlagField1] = 1 WHERE [Param] = 'WMS_BIN_LOCATION_TYPE' AND [NumField1] = @Type", New Hashtable From {{"@Type", CInt(BinLocationType.WorkInProgress)}}))
+            Dim lWIPTypeID As Long = clsParamVar.GetID(typConnection, "WMS_BIN_LOCATION_TYPE", BinLocationType.WorkInProgress, ManageParameters.ReturnTypes.NumField1)
 
             Assert.Equal("5", clsBinLocationTypeVar.GetFieldValue(lWIPTypeID, ManageParameters.ReturnTypes.NumField1, typConnection))
             Assert.Equal("1", clsBinLocationTypeVar.GetFieldValue(lWIPTypeID, ManageParameters.ReturnTypes.FlagField1, typConnection))
-            Assert.Equal("", clsBinLocationTypeVar.GetFieldValue(lWIPTypeID + 1, ManageParameters.ReturnTypes.NumField1, typConnection))
+            Assert.Equal("", clsBinLocationTypeVar.GetFieldValue(0, ManageParameters.ReturnTypes.NumField1, typConnection))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             ForgetBinLocationTypes()

@@ -96,7 +96,7 @@ Public Class WarehouseStockJobsTests
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [GradeID], [SOHQty]) VALUES (3, 31, 4, @BinID, @GradeID, @Qty)",
                                                            New Hashtable From {{"@BinID", typConnection.dbcConnector.Identity}, {"@GradeID", lGradeID}, {"@Qty", If(sBin = "A-01", 40, 30)}}))
         Next
-        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
         typOrder.GradeID = lGradeID
         typOrder.CustomerOrderLines(0).QtyOrdered = iCartons
         Assert.NotEqual("", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
