@@ -1830,7 +1830,7 @@ ExitFrom:
             End If
 
             '#2 Does the record have any locks on it ?
-            Dim lLockID As Long = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.ID, 155, SearchParam_SortByTypes.ID))
+            Dim lLockID As Long = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, 155, SearchParam_SortByTypes.ID))
             If clsRecordLock.CheckLock(lLockID, lMasterBatchID, False, typConnection, strError, "", 0) <> TrueFalseErrorType.False Then
                 typConnection.chlHandler.MLMsg_Handler("clsMasterBatch_3", MsgBoxStyle.Exclamation, {strError})  'Cannot cancel this batch as %% is using it
                 Return False
@@ -1948,7 +1948,7 @@ ExitFrom:
             End If
 
             '#4 Does the record have any locks on it ?
-            Dim lLockID As Long = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.ID, 155, SearchParam_SortByTypes.ID))
+            Dim lLockID As Long = Val(typConnection.prmParameters.GetParamID("RECORD_LOCK_TYPE", SearchParam_Types.NumField1, 155, SearchParam_SortByTypes.ID))
             If clsRecordLock.CheckLock(lLockID, lMasterBatchID, False, typConnection, strError, "", 0) <> TrueFalseErrorType.False Then
                 typConnection.chlHandler.MLMsg_Handler("clsMasterBatch_3", MsgBoxStyle.Exclamation, {strError})  'Cannot cancel this batch as %% is using it
                 Return False

@@ -119,4 +119,19 @@ Public Class CodeListsTransportWarehouseManufacturingTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>The cancel finds the master batch's lock under its shipped lock type (RECORD_LOCK_TYPE NumField1 155), the one the planning screens lock it by.</summary>
+    <Fact>
+    Public Sub AMasterBatchOpenElsewhereIsNotCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.FML_MasterBatch, typMaster.ID, typConnection, "MB1"))
+
+        Assert.False(clsMasterBatch.CancelMasterBatch(typMaster.ID, 0, typConnection, False))
+
+        Assert.Equal(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Entered, ManageParameters.ReturnTypes.NumField1), clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection, False).StatusID)
+        Assert.Contains("clsMasterBatch_3", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
