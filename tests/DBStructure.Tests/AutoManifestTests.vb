@@ -1,12 +1,6 @@
 ''' <summary>Transport manifest templates and auto manifesting: manifests made from templates and consignments put onto their delivery run's manifest, on the stand-in database.</summary>
 Public Class AutoManifestTests
 
-    Private Shared Function SeedParam(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal iNumber As Integer) As Long
-        Dim colParameters As New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Number", iNumber}}
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Number)", colParameters))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
     Private Shared Function SeedDepot(ByVal typConnection As clsConnectionVars, ByVal sCode As String) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", sCode}}))
         Return typConnection.dbcConnector.Identity
@@ -21,7 +15,6 @@ Public Class AutoManifestTests
     <Fact>
     Public Sub TemplateMakesTomorrowsManifestOnceADay()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
         Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
         Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(lDepotID, 0)
         With typTemplate
@@ -46,7 +39,6 @@ Public Class AutoManifestTests
     <Fact>
     Public Sub ManifestFromATemplateThatStartsTheDayAfterItsEntryKeepsThatDayForItsStartAndFinish()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
         Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(SeedDepot(typConnection, "SYD"), 0)
         typTemplate.EstStartDateTime = #1/6/2026 8:00:00 AM#
         typTemplate.EstFinishDateTime = #1/6/2026 5:00:00 PM#
@@ -64,11 +56,9 @@ Public Class AutoManifestTests
     Public Sub ConsignmentsGoOntoTheirDeliveryRunsManifestInDropOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        SeedParam(typConnection, "MANIFEST_STATUS", "PROPOSED", 0)
-        Dim lEnteredID As Long = SeedParam(typConnection, "CONSIGN_OPER_STATUS", "ENTERED", CInt(eConsignOperStatus.Entered))
-        Dim lPickupID As Long = SeedParam(typConnection, "TRACKING_STATUS", "PICKUP", CInt(e_TrackingStatus.Pickup))
-        SeedParam(typConnection, "TRACKING_STATUS", "SCHEDULED", CInt(e_TrackingStatus.Scheduled))
-        Dim lSenderLocationID As Long = SeedParam(typConnection, "TRACKING_LOCATION", "SENDER", 1)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CInt(eConsignOperStatus.Entered), ManageParameters.ReturnTypes.NumField1)
+        Dim lPickupID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", CInt(e_TrackingStatus.Pickup), ManageParameters.ReturnTypes.NumField1)
+        Dim lSenderLocationID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
         Dim typRun As New cls_DeliveryRun With {.Code = "NTH", .Description = "North side", .DepotID = lDepotID}
         Assert.True(clsDeliveryRun.InsertDeliveryRun(typRun, typConnection))

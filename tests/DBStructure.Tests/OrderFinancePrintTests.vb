@@ -53,7 +53,7 @@ Public Class OrderFinancePrintTests
     ''' <summary>Two customer orders entered, CO000001 and CO000002, each of 5 cartons; returns their IDs.</summary>
     Private Shared Function AddTwoCustomerOrders(typConnection As clsConnectionVars) As List(Of Long)
         CustomerOrderTests.AddStockRow(typConnection)
-        Dim lStatusID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lStatusID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim lCartonID As Long = CustomerOrderTests.AddCartonUOM(typConnection)
         Dim lstOrders As New List(Of Long)
         For i As Integer = 1 To 2
@@ -288,7 +288,7 @@ Public Class OrderFinancePrintTests
 
     ''' <summary>A customer order bulk slip with one order CO1; returns the slip's ID.</summary>
     Friend Shared Function AddBulkSlipWithAnOrder(typConnection As clsConnectionVars) As Long
-        Dim lEnteredID As Long = CustomerOrderTests.AddOrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
+        Dim lEnteredID As Long = CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered)
         Dim typSlip As New cls_CustomerOrderBulkSlip With {.OrderDate = New Date(2026, 8, 3), .StatusID = lEnteredID, .WarehouseID = 4}
         Assert.True(clsCustomerOrderBulkSlip.InsertCustomerOrderBulkSlip(typSlip, typConnection), typConnection.chlHandler.GetMessageHistory())
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [WarehouseID], [PrincipalID], [BulkPickSlipID], [OperationalStatusID]) VALUES ('CO1', '00', 4, 0, @SlipID, @StatusID)",

@@ -74,8 +74,8 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub CommittedReceiptIsNumberedAndSettlesTheInvoiceInTheDebtorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
+        Dim lReceiptDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.NumField1)
         Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Const lPeriodID As Long = 3
         Dim lDebtorID As Long
@@ -138,7 +138,7 @@ Public Class ReceivablesTests
         For Each eType As eDocumentReferenceType In {eDocumentReferenceType.Debtor_Receipt, eDocumentReferenceType.Creditor_Payment, eDocumentReferenceType.Creditor_Payment_AutoEFT,
                                                      eDocumentReferenceType.Journal, eDocumentReferenceType.ReconciliationExtra, eDocumentReferenceType.Creditor_Invoice,
                                                      eDocumentReferenceType.Creditor_AdjustmentNote, eDocumentReferenceType.PromptPayment, eDocumentReferenceType.BankDeposit}
-            dicTypes(eType) = AddParam(typConnection, "DOCUMENT_REF_TYPE", eType.ToString(), eType)
+            dicTypes(eType) = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eType, ManageParameters.ReturnTypes.NumField1)
         Next
         AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "ENTERED", eBankReconciliationStatus.Entered)
         AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "CANCELLED", eBankReconciliationStatus.Cancelled)
@@ -200,7 +200,7 @@ Public Class ReceivablesTests
     Public Sub PreReceiptIsRolledBackWithItsLinesButACommittedReceiptIsNot()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The parameters in the order the test below adds them: clsCashReceipt keeps their IDs for the process.
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lDebtorID)
         Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = #3/20/2026#, .CustomerID = lDebtorID, .TotalAmount = 60}
@@ -223,7 +223,7 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub PreReceiptTakesAFolioNumberAndPostsNothingToTheLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
+        Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, 3, lDebtorID)
 
@@ -246,18 +246,14 @@ Public Class ReceivablesTests
     Friend Shared Function InvoiceToUpdate(ByVal typConnection As clsConnectionVars, ByRef typBASYear As cls_FMS_BAS_Year, ByRef lPeriodID As Long, ByRef lInvoiceDocTypeID As Long, ByRef lInvoiceTxnTypeID As Long, ByRef lDebtorID As Long) As cls_FMS_InvoiceHeader
         typBASYear = TaxTests.AddBASQuarter(typConnection)
         lPeriodID = LedgerTests.AddOpenMarch(typConnection)
-        lInvoiceDocTypeID = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        AddParam(typConnection, "DOCUMENT_REF_TYPE", "CRN", eDocumentReferenceType.Credit)
+        lInvoiceDocTypeID = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         lInvoiceTxnTypeID = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
-        For Each iRecordType As Integer In {1, 2, 4, 5}
-            AddParam(typConnection, "INVOICE_RECORD_TYPE", "RT" & iRecordType, iRecordType)
-        Next
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ABN]) VALUES ('D001', 'Acme Stores', '51 824 753 556')"))
         lDebtorID = typConnection.dbcConnector.Identity()
         Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
         typInvoice.CustID = lDebtorID
-        typInvoice.Type_InvCred = clsParamVar.GetClass(typConnection, "INVOICE_RECORD_TYPE", ManageParameters.ReturnTypes.Code, "RT1").ID
+        typInvoice.Type_InvCred = clsParamVar.GetID(typConnection, "INVOICE_RECORD_TYPE", eInvoiceRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
         Return typInvoice
     End Function

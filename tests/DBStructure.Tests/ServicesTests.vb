@@ -199,8 +199,7 @@ Public Class ServicesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CRM_STATUS', 'OPEN', 'Open', 0, 1), ('CRM_STATUS', 'CLOSED', 'Closed', 1, 1)"))
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('INTERVAL', 'WEEK', 'Weeks', 2, 1)"))
-        Dim lWeeksID As Long = dbc.Identity
+        Dim lWeeksID As Long = clsParamVar.GetID(typConnection, "INTERVAL", EnumIntervalType.Week, ManageParameters.ReturnTypes.NumField1)
         ' The status IDs are kept for the process; this database's rows are read afresh.
         clsCRM_Notes.StatusID_Open(typConnection) = 0
         clsCRM_Notes.StatusID_Closed(typConnection) = 0

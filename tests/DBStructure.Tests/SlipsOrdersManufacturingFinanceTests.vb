@@ -58,7 +58,7 @@ Public Class SlipsOrdersManufacturingFinanceTests
     <Fact>
     Public Sub LabelCheckOfADeletedBulkSlipIsSkippedWithoutLeavingItsTransactionOpen()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim hshCheck As New Hashtable From {{"@StatusID", TestDatabase.AddParam(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", "DELETED", eCustOrdPhysicalStatus.Deleted)},
+        Dim hshCheck As New Hashtable From {{"@StatusID", clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", eCustOrdPhysicalStatus.Deleted, ManageParameters.ReturnTypes.NumField1)},
                                             {"@Type", CInt(eServerQueueReferenceType.LabelVerification)}}
         hshCheck("@SlipID") = ServerQueueTests.Insert(typConnection, "INSERT INTO [CustomerOrderBulkSlip] ([SlipNumber], [StatusID], [WarehouseID], [PrincipalID], [ManifestID]) VALUES ('BP1', @StatusID, 4, 3, 77)", hshCheck)
         hshCheck("@CheckID") = ServerQueueTests.Insert(typConnection, "INSERT INTO [ServerLabelVerification] ([BulkSlipID], [ManifestID]) VALUES (@SlipID, 77)", hshCheck)
