@@ -14895,5 +14895,711 @@ GO
 -- ==== Code lists read by an enum value: transport, warehouse and manufacturing ====
 
 -- ==== Code lists read by an enum value: finance, orders, services and the shared classes ====
+-- ---- One row per member of the enum each list is read by (codes-b): Code and Description from the member,
+-- ---- NumField1 and Value its number, and the further field a reader names ----
+-- BANK_RECONCILIATION_STATUS (eBankReconciliationStatus): clsBankRecVariables keeps the ID of each status by its NumField1.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('BANK_RECONCILIATION_STATUS', 'CANCELLED', 'Cancelled', -1, '-1', 0),
+    ('BANK_RECONCILIATION_STATUS', 'ENTERED', 'Entered', 0, '0', 0),
+    ('BANK_RECONCILIATION_STATUS', 'CLOSED', 'Closed', 1, '1', 0),
+    ('BANK_RECONCILIATION_STATUS', 'BALANCED', 'Balanced', 2, '2', 0),
+    ('BANK_RECONCILIATION_STATUS', 'UNBALANCED', 'Unbalanced', 3, '3', 0)
+GO
+-- RECONCILIATION_EXTRA_STATUS (eReconciliationExtraStatus): clsBankRecVariables and the bank reconciliation distribution.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('RECONCILIATION_EXTRA_STATUS', 'ENTERED', 'Entered', 1, '1', 0),
+    ('RECONCILIATION_EXTRA_STATUS', 'DISTRIBUTED', 'Distributed', 2, '2', 0),
+    ('RECONCILIATION_EXTRA_STATUS', 'CANCELLED', 'Cancelled', 3, '3', 0)
+GO
+-- RECONCILIATION_EXTRA_TYPE (eReconciliationExtraType): clsBankRecVariables.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('RECONCILIATION_EXTRA_TYPE', 'INCOME', 'Income', 1, '1', 0),
+    ('RECONCILIATION_EXTRA_TYPE', 'EXPENSE', 'Expense', 2, '2', 0)
+GO
+-- BAS_PERIOD_STATUS (eBAS_PeriodStatus): clsBAS_Calendar, clsPayroll_BAS; clsBankReconciliation by Value.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('BAS_PERIOD_STATUS', 'OPEN', 'Open', 1, '1', 0),
+    ('BAS_PERIOD_STATUS', 'CLOSED', 'Closed', 2, '2', 0)
+GO
+-- CHEQUE_STATUS (eChequeStatus): clsChequeStatusVar, clsChequeStatus, clsCreditorPayment.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('CHEQUE_STATUS', 'AVAILABLE', 'Available', 1, '1', 0),
+    ('CHEQUE_STATUS', 'RESERVED', 'Reserved', 2, '2', 0),
+    ('CHEQUE_STATUS', 'USED', 'Used', 3, '3', 0),
+    ('CHEQUE_STATUS', 'VOID', 'Void', 4, '4', 0),
+    ('CHEQUE_STATUS', 'CANCELLED', 'Cancelled', 5, '5', 0)
+GO
+-- CREDITOR_TXN_RECORD_TYPE (eCreditorTransactionRecordType): the creditor ledger updates.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('CREDITOR_TXN_RECORD_TYPE', 'INVOICE', 'Invoice', 1, '1', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'JOURNAL', 'Journal', 2, '2', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'PAYMENT', 'Payment', 3, '3', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'CREDIT', 'Credit', 4, '4', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'CREDITORJOURNAL', 'Creditor journal', 5, '5', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'INITIALLOADING', 'Initial loading', 6, '6', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'SERVICEINVOICE', 'Service invoice', 7, '7', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'WITHHOLDINGTAX', 'Withholding tax', 8, '8', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'REVERSEINVOICE', 'Reverse invoice', 9, '9', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'REVERSECREDIT', 'Reverse credit', 10, '10', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'ADJUSTMENTS', 'Adjustments', 11, '11', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'SERVICEADJUSTMENT', 'Service adjustment', 12, '12', 0),
+    ('CREDITOR_TXN_RECORD_TYPE', 'REVERSECREDITORJOURNAL', 'Reverse creditor journal', 13, '13', 0)
+GO
+-- DEBTOR_TXN_RECORD_TYPE (eDebtorTransactionRecordType): the debtor ledger updates.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('DEBTOR_TXN_RECORD_TYPE', 'INVOICE', 'Invoice', 1, '1', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'JOURNAL', 'Journal', 2, '2', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'RECEIPT', 'Receipt', 3, '3', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'CREDIT', 'Credit', 4, '4', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'SETTLEMENT_DISCOUNT', 'Settlement discount', 5, '5', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'DEBTORJOURNAL', 'Debtor journal', 6, '6', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'INITIALLOADING', 'Initial loading', 7, '7', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'WITHHOLDINGTAX', 'Withholding tax', 8, '8', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'REVERSEINVOICEUPDATE', 'Reverse invoice update', 9, '9', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'REVERSECREDITUPDATE', 'Reverse credit update', 10, '10', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'ADJUSTMENT', 'Adjustment', 11, '11', 0),
+    ('DEBTOR_TXN_RECORD_TYPE', 'REVERSEDEBTORJOURNAL', 'Reverse debtor journal', 12, '12', 0)
+GO
+-- DIRECTDEBITREGISTER_STATUS (eDirectDebitRegisterStatus): clsBankReconciliation.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('DIRECTDEBITREGISTER_STATUS', 'CREATED', 'Created', 0, '0', 0),
+    ('DIRECTDEBITREGISTER_STATUS', 'CANCELLED', 'Cancelled', 1, '1', 0)
+GO
+-- GL_PERIOD_STATUS (eGL_Period_Status): the GL calendar and the ledger updates.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('GL_PERIOD_STATUS', 'FUTURE', 'Future', 0, '0', 0),
+    ('GL_PERIOD_STATUS', 'OPEN', 'Open', 1, '1', 0),
+    ('GL_PERIOD_STATUS', 'CLOSED', 'Closed', 2, '2', 0)
+GO
+-- GL_ACCOUNT_TYPE (eGLAccountType): clsAccount, clsGLMonthlyMovement.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('GL_ACCOUNT_TYPE', 'BALANCEACCOUNT', 'Balance account', 1, '1', 0),
+    ('GL_ACCOUNT_TYPE', 'PROFITANDLOSSACCOUNT', 'Profit and loss account', 2, '2', 0)
+GO
+-- GST_PAYMENT_METHOD (eGSTPaymentMethod): clsCompanyInfo.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('GST_PAYMENT_METHOD', 'CASH', 'Cash', 1, '1', 0),
+    ('GST_PAYMENT_METHOD', 'ACCRUAL', 'Accrual', 2, '2', 0)
+GO
+-- JOURNAL_REVIEW_PROCESS_STATUS (eJournalReviewProcessStatus): the distributions and journal posting.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('JOURNAL_REVIEW_PROCESS_STATUS', 'CANCELLED', 'Cancelled', 0, '0', 0),
+    ('JOURNAL_REVIEW_PROCESS_STATUS', 'ENTERED', 'Entered', 1, '1', 0),
+    ('JOURNAL_REVIEW_PROCESS_STATUS', 'APPROVED', 'Approved', 2, '2', 0),
+    ('JOURNAL_REVIEW_PROCESS_STATUS', 'POSTED', 'Posted', 3, '3', 0),
+    ('JOURNAL_REVIEW_PROCESS_STATUS', 'IMPORTED', 'Imported', 4, '4', 0),
+    ('JOURNAL_REVIEW_PROCESS_STATUS', 'CORRECTED', 'Corrected', 5, '5', 0),
+    ('JOURNAL_REVIEW_PROCESS_STATUS', 'CORRECTING', 'Correcting', 6, '6', 0),
+    ('JOURNAL_REVIEW_PROCESS_STATUS', 'CORRECTING_POSTED', 'Correcting posted', 7, '7', 0)
+GO
+-- JOURNAL_TYPE (eJournalType): the distributions, journal posting and printing.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('JOURNAL_TYPE', 'GENERALJOURNAL', 'General journal', 1, '1', 0),
+    ('JOURNAL_TYPE', 'GENERALJOURNALREVERSE', 'General journal reverse', 2, '2', 0),
+    ('JOURNAL_TYPE', 'REVERSEJOURNAL', 'Reverse journal', 3, '3', 0),
+    ('JOURNAL_TYPE', 'DEBTORSINVOICES', 'Debtors invoices', 4, '4', 0),
+    ('JOURNAL_TYPE', 'CREDITNOTES', 'Credit notes', 5, '5', 0),
+    ('JOURNAL_TYPE', 'DEBTORSJOURNAL', 'Debtors journal', 6, '6', 0),
+    ('JOURNAL_TYPE', 'CASHRECEIPT', 'Cash receipt', 7, '7', 0),
+    ('JOURNAL_TYPE', 'CASHRECEIPTREVERSE', 'Cash receipt reverse', 8, '8', 0),
+    ('JOURNAL_TYPE', 'CREDITORINVOICES', 'Creditor invoices', 9, '9', 0),
+    ('JOURNAL_TYPE', 'CREDITORSINVOICEREVERSE', 'Creditors invoice reverse', 10, '10', 0),
+    ('JOURNAL_TYPE', 'CREDITORPAYMENTS', 'Creditor payments', 11, '11', 0),
+    ('JOURNAL_TYPE', 'CREDITORSPAYMENTREVERSE', 'Creditors payment reverse', 12, '12', 0),
+    ('JOURNAL_TYPE', 'CREDITORSJOURNAL', 'Creditors journal', 13, '13', 0),
+    ('JOURNAL_TYPE', 'PROMPTPAYMENT', 'Prompt payment', 14, '14', 0),
+    ('JOURNAL_TYPE', 'RECONCILIATIONEXTRA', 'Reconciliation extra', 15, '15', 0),
+    ('JOURNAL_TYPE', 'TAXJOURNAL', 'Tax journal', 16, '16', 0),
+    ('JOURNAL_TYPE', 'PAYROLLJOURNAL', 'Payroll journal', 17, '17', 0),
+    ('JOURNAL_TYPE', 'ASSETDEPRECIATION', 'Asset depreciation', 18, '18', 0),
+    ('JOURNAL_TYPE', 'MASS_TRANSACTIONS_JOURNAL', 'Mass transactions journal', 19, '19', 0),
+    ('JOURNAL_TYPE', 'YEAREND', 'Year end', 20, '20', 0)
+GO
+-- PAYMENT_TYPE (ePaymentType): clsPaymentTypeVar, clsInvoiceUpdate.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('PAYMENT_TYPE', 'UNSPECIFIED', 'Unspecified', 0, '0', 0),
+    ('PAYMENT_TYPE', 'CASH', 'Cash', 1, '1', 0),
+    ('PAYMENT_TYPE', 'CHEQUE_MANUAL', 'Cheque manual', 2, '2', 0),
+    ('PAYMENT_TYPE', 'CHEQUE_AUTO', 'Cheque auto', 3, '3', 0),
+    ('PAYMENT_TYPE', 'CREDITCARD', 'Credit card', 4, '4', 0),
+    ('PAYMENT_TYPE', 'EFT_MANUAL', 'EFT manual', 5, '5', 0),
+    ('PAYMENT_TYPE', 'EFT_AUTO', 'EFT auto', 6, '6', 0),
+    ('PAYMENT_TYPE', 'VOUCHER', 'Voucher', 7, '7', 0),
+    ('PAYMENT_TYPE', 'AFTERPAY', 'Afterpay', 8, '8', 0)
+GO
+-- PAYMENT_STATUS (ePaymentStatus): clsPaymentStatusVar.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('PAYMENT_STATUS', 'NOTPAID', 'Not paid', 1, '1', 0),
+    ('PAYMENT_STATUS', 'PARTIALLY_PAID', 'Partially paid', 2, '2', 0),
+    ('PAYMENT_STATUS', 'PAID', 'Paid', 3, '3', 0),
+    ('PAYMENT_STATUS', 'CANCELLED', 'Cancelled', 4, '4', 0),
+    ('PAYMENT_STATUS', 'CORRECTED', 'Corrected', 5, '5', 0)
+GO
+-- PROMPT_PAYMENT_STATUS (ePromptPaymentStatus): clsPromptPaymentStatusVar.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('PROMPT_PAYMENT_STATUS', 'ENTERED', 'Entered', 0, '0', 0),
+    ('PROMPT_PAYMENT_STATUS', 'CORRECTED', 'Corrected', 1, '1', 0),
+    ('PROMPT_PAYMENT_STATUS', 'CORRECTING', 'Correcting', 2, '2', 0),
+    ('PROMPT_PAYMENT_STATUS', 'CANCELLED', 'Cancelled', 3, '3', 0)
+GO
+-- STOCK_TRANSACTION_TYPE (StockTransType): clsProdWHBatchBinReceipt.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('STOCK_TRANSACTION_TYPE', 'STOCKRECEIPT', 'STOCKRECEIPT', 1, '1', 0),
+    ('STOCK_TRANSACTION_TYPE', 'STOCKDESPATCH', 'STOCKDESPATCH', 2, '2', 0),
+    ('STOCK_TRANSACTION_TYPE', 'STOCKMOVEMENT', 'STOCKMOVEMENT', 3, '3', 0),
+    ('STOCK_TRANSACTION_TYPE', 'RMJOB', 'RMJOB', 4, '4', 0),
+    ('STOCK_TRANSACTION_TYPE', 'STOCKADJUST', 'STOCKADJUST', 5, '5', 0),
+    ('STOCK_TRANSACTION_TYPE', 'MFGJOBCOMPLETION', 'MFGJOBCOMPLETION', 6, '6', 0),
+    ('STOCK_TRANSACTION_TYPE', 'MFGJOBISSUE', 'MFGJOBISSUE', 7, '7', 0),
+    ('STOCK_TRANSACTION_TYPE', 'BATCHCARDCOMPLETION', 'BATCHCARDCOMPLETION', 8, '8', 0),
+    ('STOCK_TRANSACTION_TYPE', 'BATCHCARDISSUE', 'BATCHCARDISSUE', 9, '9', 0),
+    ('STOCK_TRANSACTION_TYPE', 'STOCKTAKE', 'STOCKTAKE', 10, '10', 0),
+    ('STOCK_TRANSACTION_TYPE', 'STOCKPICK', 'STOCKPICK', 11, '11', 0),
+    ('STOCK_TRANSACTION_TYPE', 'PUTAWAY', 'PUTAWAY', 12, '12', 0),
+    ('STOCK_TRANSACTION_TYPE', 'PALLETDESPATCH', 'PALLETDESPATCH', 13, '13', 0),
+    ('STOCK_TRANSACTION_TYPE', 'PURCHASECREDIT', 'PURCHASECREDIT', 14, '14', 0),
+    ('STOCK_TRANSACTION_TYPE', 'STOCKREGRADE', 'STOCKREGRADE', 15, '15', 0),
+    ('STOCK_TRANSACTION_TYPE', 'REMOVESHIPPER', 'REMOVESHIPPER', 16, '16', 0),
+    ('STOCK_TRANSACTION_TYPE', 'RETURNSHIPPER', 'RETURNSHIPPER', 17, '17', 0),
+    ('STOCK_TRANSACTION_TYPE', 'TYREENTRY', 'TYREENTRY', 18, '18', 0),
+    ('STOCK_TRANSACTION_TYPE', 'REVERSEDESPATCH', 'REVERSEDESPATCH', 19, '19', 0),
+    ('STOCK_TRANSACTION_TYPE', 'STOCKRETURN', 'STOCKRETURN', 20, '20', 0),
+    ('STOCK_TRANSACTION_TYPE', 'KITASSEMBLY', 'KITASSEMBLY', 21, '21', 0),
+    ('STOCK_TRANSACTION_TYPE', 'PALLETADJUST', 'PALLETADJUST', 22, '22', 0),
+    ('STOCK_TRANSACTION_TYPE', 'PICKINGPROCESS', 'PICKINGPROCESS', 23, '23', 0)
+GO
+-- WTAX_PAYERTYPE (eWTPayerType): clsWithholdingTaxForm.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('WTAX_PAYERTYPE', 'WITHHELDATSOURCE', 'Withheld at source', 1, '1', 0),
+    ('WTAX_PAYERTYPE', 'PAYEVERYTIME', 'Pay every time', 2, '2', 0),
+    ('WTAX_PAYERTYPE', 'PAYONETIME', 'Pay one time', 3, '3', 0),
+    ('WTAX_PAYERTYPE', 'OTHER', 'Other', 4, '4', 0)
+GO
+-- WTAX_TYPE (eWTTaxType): clsPrintWTForm.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('WTAX_TYPE', 'LINE1', 'Line1', 1, '1', 0),
+    ('WTAX_TYPE', 'LINE2', 'Line2', 2, '2', 0),
+    ('WTAX_TYPE', 'LINE3', 'Line3', 3, '3', 0),
+    ('WTAX_TYPE', 'LINE4A', 'Line4a', 4, '4', 0),
+    ('WTAX_TYPE', 'LINE4B11', 'Line4b11', 5, '5', 0),
+    ('WTAX_TYPE', 'LINE4B12', 'Line4b12', 6, '6', 0),
+    ('WTAX_TYPE', 'LINE4B13', 'Line4b13', 7, '7', 0),
+    ('WTAX_TYPE', 'LINE4B14', 'Line4b14', 8, '8', 0),
+    ('WTAX_TYPE', 'LINE4B21', 'Line4b21', 9, '9', 0),
+    ('WTAX_TYPE', 'LINE4B22', 'Line4b22', 10, '10', 0),
+    ('WTAX_TYPE', 'LINE4B23', 'Line4b23', 11, '11', 0),
+    ('WTAX_TYPE', 'LINE4B24', 'Line4b24', 12, '12', 0),
+    ('WTAX_TYPE', 'LINE4B25', 'Line4b25', 13, '13', 0),
+    ('WTAX_TYPE', 'LINE5', 'Line5', 14, '14', 0),
+    ('WTAX_TYPE', 'LINE6', 'Line6', 15, '15', 0)
+GO
+-- DEBTOR_ACCOUNT_STATUS (EnumDebtorAccountStatus): clsDebtorAccountStatusVar.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('DEBTOR_ACCOUNT_STATUS', 'OPEN', 'Open', 0, '0', 0),
+    ('DEBTOR_ACCOUNT_STATUS', 'CLOSED', 'Closed', 1, '1', 0),
+    ('DEBTOR_ACCOUNT_STATUS', 'ONHOLD', 'On hold', 2, '2', 0),
+    ('DEBTOR_ACCOUNT_STATUS', 'IN_LEGAL', 'In legal', 3, '3', 0),
+    ('DEBTOR_ACCOUNT_STATUS', 'IN_ADMINISTRATION', 'In administration', 4, '4', 0),
+    ('DEBTOR_ACCOUNT_STATUS', 'SUPPORTHOLD', 'Support hold', 5, '5', 0)
+GO
+-- INVOICE_METHOD (eInvoiceMethod): clsInvoiceMethodVar, clsSalesOrder.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('INVOICE_METHOD', 'PRINT', 'Print', 1, '1', 0),
+    ('INVOICE_METHOD', 'EDI', 'EDI', 2, '2', 0),
+    ('INVOICE_METHOD', 'EMAIL', 'Email', 4, '4', 0),
+    ('INVOICE_METHOD', 'EMAIL_PRINT', 'Email print', 8, '8', 0)
+GO
+-- SALES_ORDER_FINANCIAL_STATUS (eSalesOrdFinancialStatus): the sales order and invoice classes.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('SALES_ORDER_FINANCIAL_STATUS', 'PRICED', 'Priced', 1, '1', 0),
+    ('SALES_ORDER_FINANCIAL_STATUS', 'NONINVOICED', 'Non invoiced', 2, '2', 0),
+    ('SALES_ORDER_FINANCIAL_STATUS', 'NONINVOICEABLE', 'Non invoiceable', 3, '3', 0),
+    ('SALES_ORDER_FINANCIAL_STATUS', 'INVOICED', 'Invoiced', 4, '4', 0),
+    ('SALES_ORDER_FINANCIAL_STATUS', 'CANCELLED', 'Cancelled', 5, '5', 0),
+    ('SALES_ORDER_FINANCIAL_STATUS', 'OPEN', 'Open', 6, '6', 0),
+    ('SALES_ORDER_FINANCIAL_STATUS', 'ACCEPTED', 'Accepted', 7, '7', 0)
+GO
+-- POS_ATTRIBUTE_REFERENCE (ePOSAttributeReference): the POS classes (by NumField1); cls_POSAttributeBase finds a row by its table name, the Code.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('POS_ATTRIBUTE_REFERENCE', 'POSGroup', 'POS group', 1, '1', 0),
+    ('POS_ATTRIBUTE_REFERENCE', 'POSProduct', 'POS product', 2, '2', 0),
+    ('POS_ATTRIBUTE_REFERENCE', 'POSFunction', 'POS function', 3, '3', 0),
+    ('POS_ATTRIBUTE_REFERENCE', 'POSLabel', 'POS label', 4, '4', 0),
+    ('POS_ATTRIBUTE_REFERENCE', 'POSTextbox', 'POS textbox', 5, '5', 0),
+    ('POS_ATTRIBUTE_REFERENCE', 'POSImage', 'POS image', 6, '6', 0),
+    ('POS_ATTRIBUTE_REFERENCE', 'POSGrid', 'POS grid', 7, '7', 0),
+    ('POS_ATTRIBUTE_REFERENCE', 'POSTreeList', 'POS tree list', 8, '8', 0)
+GO
+-- PRINT_REQUEST_DOCUMENT_TYPE (EnumPrintRequestDocumentType): clsCustOrderBulkPickSlip.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'NONE', 'None', 0, '0', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'SALESORDERDESPATCH', 'Sales order despatch', 1, '1', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'PALLETLOAD', 'Pallet load', 2, '2', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'CONSIGNMENT', 'Consignment', 3, '3', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'PALLETLABEL', 'Pallet label', 4, '4', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'SALESPICKINGSLIP', 'Sales picking slip', 5, '5', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'CUSTOMERORDER', 'Customer order', 6, '6', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'CONSIGNMENTLABEL', 'Consignment label', 7, '7', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'CUSTOMERORDERDESPATCH', 'Customer order despatch', 8, '8', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'CUSTORDBULKPICKCONSIGNLABELS', 'Cust ord bulk pick consign labels', 9, '9', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'CUSTORDDOCUMENTSTORAGETHIRDPARTYINVOICE', 'Cust ord document storage third party invoice', 10, '10', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'MANIFEST', 'Manifest', 11, '11', 0),
+    ('PRINT_REQUEST_DOCUMENT_TYPE', 'CUSTORDERBULKPICKSLIP', 'Cust order bulk pick slip', 12, '12', 0)
+GO
+-- SALES_PRICE_FIELD (eSalesPriceField): clsSalesPriceFieldVar (Value the field name).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('SALES_PRICE_FIELD', 'ORDERDATE', 'Order date', 1, 'OrderDate', 0)
+GO
+-- EMAILLOG_STATUS (EnumEmailLogStatus): clsEmailLogHeaderStatusVar, the SMS and mail queues.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('EMAILLOG_STATUS', 'PENDING', 'Pending', 1, '1', 0),
+    ('EMAILLOG_STATUS', 'INPROGRESS', 'In progress', 2, '2', 0),
+    ('EMAILLOG_STATUS', 'COMPLETE', 'Complete', 3, '3', 0),
+    ('EMAILLOG_STATUS', 'FAIL', 'Fail', 4, '4', 0),
+    ('EMAILLOG_STATUS', 'INCOMPLETE', 'Incomplete', 5, '5', 0)
+GO
+-- EMAILLOGDETAIL_STATUS (EnumEmailLogDetailStatus): clsEmailLogLineStatusVar and the mail builders.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('EMAILLOGDETAIL_STATUS', 'SEND_SUCCESSFUL', 'Send successful', 1, '1', 0),
+    ('EMAILLOGDETAIL_STATUS', 'RESEND_SUCCESSFUL', 'Resend successful', 2, '2', 0),
+    ('EMAILLOGDETAIL_STATUS', 'RESEND_FAIL', 'Resend fail', 3, '3', 0),
+    ('EMAILLOGDETAIL_STATUS', 'PENDING', 'Pending', 4, '4', 0),
+    ('EMAILLOGDETAIL_STATUS', 'SEND_FAIL', 'Send fail', 5, '5', 0),
+    ('EMAILLOGDETAIL_STATUS', 'MANUAL_COMPLETE', 'Manual complete', 6, '6', 0),
+    ('EMAILLOGDETAIL_STATUS', 'CREATED', 'Created', 7, '7', 0),
+    ('EMAILLOGDETAIL_STATUS', 'WEB_PENDING', 'Web pending', 8, '8', 0),
+    ('EMAILLOGDETAIL_STATUS', 'CANCEL', 'Cancel', 9, '9', 0),
+    ('EMAILLOGDETAIL_STATUS', 'CREATEEMAILFAILED', 'Create email failed', 10, '10', 0),
+    ('EMAILLOGDETAIL_STATUS', 'SCHEDULED', 'Scheduled', 11, '11', 0),
+    ('EMAILLOGDETAIL_STATUS', 'DEFAULT_EMAIL', 'Default email', 12, '12', 0)
+GO
+-- EMAILLOG_RUN_TYPE (EnumEmailLogRunType): clsEmailLogRunTypeVar.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('EMAILLOG_RUN_TYPE', 'INVOICE', 'Invoice', 1, '1', 0),
+    ('EMAILLOG_RUN_TYPE', 'STATEMENT', 'Statement', 2, '2', 0),
+    ('EMAILLOG_RUN_TYPE', 'PURCHASEORDER', 'Purchase order', 3, '3', 0),
+    ('EMAILLOG_RUN_TYPE', 'CONSIGNMENT', 'Consignment', 4, '4', 0),
+    ('EMAILLOG_RUN_TYPE', 'PURCHASEFORECAST', 'Purchase forecast', 5, '5', 0),
+    ('EMAILLOG_RUN_TYPE', 'PURCHASECREDIT', 'Purchase credit', 6, '6', 0),
+    ('EMAILLOG_RUN_TYPE', 'REMITTANCE', 'Remittance', 7, '7', 0),
+    ('EMAILLOG_RUN_TYPE', 'PALLETLOAD', 'Pallet load', 8, '8', 0),
+    ('EMAILLOG_RUN_TYPE', 'CRM_NOTES', 'CRM notes', 9, '9', 0),
+    ('EMAILLOG_RUN_TYPE', 'CREDITORINVOICE', 'Creditor invoice', 10, '10', 0),
+    ('EMAILLOG_RUN_TYPE', 'SUBCONTRACTORPAYMENT', 'Subcontractor payment', 11, '11', 0),
+    ('EMAILLOG_RUN_TYPE', 'CUSTOMERORDER', 'Customer order', 12, '12', 0),
+    ('EMAILLOG_RUN_TYPE', 'SUPPORTNOTE', 'Support note', 13, '13', 0),
+    ('EMAILLOG_RUN_TYPE', 'CUSTOMERORDERCANCELLED', 'Customer order cancelled', 14, '14', 0),
+    ('EMAILLOG_RUN_TYPE', 'DATAWIZARD_REPORT', 'Data wizard report', 15, '15', 0),
+    ('EMAILLOG_RUN_TYPE', 'DATAWIZARD_FORM', 'Data wizard form', 16, '16', 0),
+    ('EMAILLOG_RUN_TYPE', 'PREDELIVERYCONFIRMATION', 'Pre delivery confirmation', 17, '17', 0),
+    ('EMAILLOG_RUN_TYPE', 'CUSTOMERORDERIMPORTEXCEPTIONS', 'Customer order import exceptions', 18, '18', 0),
+    ('EMAILLOG_RUN_TYPE', 'SALESORDER_QUOTE', 'Sales order quote', 19, '19', 0),
+    ('EMAILLOG_RUN_TYPE', 'PROFORMAINVOICE_SALESQUOTE', 'Pro forma invoice sales quote', 20, '20', 0),
+    ('EMAILLOG_RUN_TYPE', 'PROFORMAINVOICE_SALESORDER', 'Pro forma invoice sales order', 21, '21', 0),
+    ('EMAILLOG_RUN_TYPE', 'CONSIGNMENT_POD', 'Consignment POD', 22, '22', 0),
+    ('EMAILLOG_RUN_TYPE', 'PICKUPNOTIFICATION', 'Pickup notification', 23, '23', 0),
+    ('EMAILLOG_RUN_TYPE', 'REJECTEDCUSTOMERORDER', 'Rejected customer order', 24, '24', 0),
+    ('EMAILLOG_RUN_TYPE', 'STOCKORDER', 'Stock order', 25, '25', 0),
+    ('EMAILLOG_RUN_TYPE', 'CONSIGNPREDELIVERY', 'Consign pre delivery', 26, '26', 0),
+    ('EMAILLOG_RUN_TYPE', 'MANIFESTCONSIGNMENTNONSCANNEDALERT', 'Manifest consignment non scanned alert', 27, '27', 0),
+    ('EMAILLOG_RUN_TYPE', 'CONSIGNMENT_AUDITLOG', 'Consignment audit log', 28, '28', 0),
+    ('EMAILLOG_RUN_TYPE', 'CONSIGNMENT_INTRANSIT_ALERT', 'Consignment in transit alert', 29, '29', 0),
+    ('EMAILLOG_RUN_TYPE', 'DOCUMENT_TEMPLATE', 'Document template', 30, '30', 0),
+    ('EMAILLOG_RUN_TYPE', 'CONSIGNMENT_PICKUP_INTRANSIT_ALERT', 'Consignment pickup in transit alert', 31, '31', 0),
+    ('EMAILLOG_RUN_TYPE', 'CONSIGNINVOICECUSTSUMMARY', 'Consign invoice cust summary', 32, '32', 0)
+GO
+-- EMAILLOGDETAIL_RUN_TYPE (EnumEmailLogDetailRunType): clsEmailLogDetailRunTypeVar.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('EMAILLOGDETAIL_RUN_TYPE', 'NONE', 'None', 0, '0', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'SALESORDER', 'Sales order', 4, '4', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'PURCHASEORDER', 'Purchase order', 5, '5', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'STATEMENT', 'Statement', 6, '6', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CONSIGNMENTNOTE', 'Consignment note', 8, '8', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'INVOICE', 'Invoice', 9, '9', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'PURCHASEFORECAST', 'Purchase forecast', 10, '10', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'PURCHASECREDIT', 'Purchase credit', 11, '11', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'REMITTANCEADVICE', 'Remittance advice', 12, '12', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'PALLETLOAD', 'Pallet load', 13, '13', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CRM_NOTES', 'CRM notes', 14, '14', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CREDITORINVOICE', 'Creditor invoice', 15, '15', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'SUBCONTRACTORPAYMENT', 'Subcontractor payment', 16, '16', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CUSTOMERORDER', 'Customer order', 17, '17', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'SUPPORTNOTE', 'Support note', 18, '18', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CUSTOMERORDERCANCELLED', 'Customer order cancelled', 19, '19', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'DATAWIZARDREPORT', 'Data wizard report', 20, '20', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'DATAWIZARDFORM', 'Data wizard form', 21, '21', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'PREDELIVERYCONFIRMATION', 'Pre delivery confirmation', 22, '22', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CUSTOMERORDERIMPORTEXCEPTIONS', 'Customer order import exceptions', 23, '23', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'SALESORDER_QUOTE', 'Sales order quote', 24, '24', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'PROFORMAINVOICE_SALESQUOTE', 'Pro forma invoice sales quote', 25, '25', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'PROFORMAINVOICE_SALESORDER', 'Pro forma invoice sales order', 26, '26', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CONSIGNMENT_POD', 'Consignment POD', 27, '27', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'PICKUPNOTIFICATION', 'Pickup notification', 28, '28', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'REJECTEDCUSTOMERORDER', 'Rejected customer order', 29, '29', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'STOCKORDER', 'Stock order', 30, '30', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CONSIGNPREDELIVERY', 'Consign pre delivery', 31, '31', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'MANIFESTCONSIGNMENTNONSCANNEDALERT', 'Manifest consignment non scanned alert', 32, '32', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CONSIGNMENT_AUDITLOG', 'Consignment audit log', 33, '33', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CONSIGNMENT_INTRANSIT_ALERT', 'Consignment in transit alert', 34, '34', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'DOCUMENT_TEMPLATE', 'Document template', 35, '35', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CONSIGNMENT_PICKUP_INTRANSIT_ALERT', 'Consignment pickup in transit alert', 36, '36', 0),
+    ('EMAILLOGDETAIL_RUN_TYPE', 'CONSIGNINVOICECUSTSUMMARY', 'Consign invoice cust summary', 37, '37', 0)
+GO
+-- EMAILING_TYPE (eEmailingType): clsIssuesEmail, clsCompanyParent by NumField1; clsEmail by Code.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('EMAILING_TYPE', '1', 'Web consignment', 1, '1', 0),
+    ('EMAILING_TYPE', '2', 'Support email', 2, '2', 0),
+    ('EMAILING_TYPE', '3', 'PUR authorisation request', 3, '3', 0),
+    ('EMAILING_TYPE', '4', 'Multi company', 4, '4', 0),
+    ('EMAILING_TYPE', '5', 'PUR notification request', 5, '5', 0),
+    ('EMAILING_TYPE', '6', 'Depot non delivery alert', 6, '6', 0),
+    ('EMAILING_TYPE', '7', 'Default emailing type', 7, '7', 0),
+    ('EMAILING_TYPE', '8', 'SMS failure email', 8, '8', 0)
+GO
+-- CRM_STATUS (eCRM_Status): clsCRM_Notes, clsCRM_StatusVariables.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('CRM_STATUS', 'OPEN', 'Open', 0, '0', 0),
+    ('CRM_STATUS', 'CLOSED', 'Closed', 1, '1', 0)
+GO
+-- CRM_NOTES_TYPE (CRM_NotesType): clsEmail_CRM_Notes.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('CRM_NOTES_TYPE', 'DEBTOR', 'Debtor', 0, '0', 0),
+    ('CRM_NOTES_TYPE', 'PROSPECT', 'Prospect', 1, '1', 0),
+    ('CRM_NOTES_TYPE', 'CREDITOR', 'Creditor', 2, '2', 0)
+GO
+-- DOC_STORAGE_REF_TYPE (e_DocumentStorage_RefType): clsDocumentStorage, clsPrintManifest.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('DOC_STORAGE_REF_TYPE', 'PRODUCT', 'Product', 1, '1', 0),
+    ('DOC_STORAGE_REF_TYPE', 'SUPPLIERPRODUCT', 'Supplier product', 2, '2', 0),
+    ('DOC_STORAGE_REF_TYPE', 'FORMULA', 'Formula', 3, '3', 0),
+    ('DOC_STORAGE_REF_TYPE', 'MFG_BOM', 'MFG BOM', 4, '4', 0),
+    ('DOC_STORAGE_REF_TYPE', 'MFG_JOB', 'MFG JOB', 5, '5', 0),
+    ('DOC_STORAGE_REF_TYPE', 'MFG_ROUTING', 'MFG routing', 6, '6', 0),
+    ('DOC_STORAGE_REF_TYPE', 'QA_SCALE', 'QA scale', 7, '7', 0),
+    ('DOC_STORAGE_REF_TYPE', 'CRM_NOTES', 'CRM notes', 8, '8', 0),
+    ('DOC_STORAGE_REF_TYPE', 'EQUIP', 'EQUIP', 9, '9', 0),
+    ('DOC_STORAGE_REF_TYPE', 'DEBTOR', 'Debtor', 10, '10', 0),
+    ('DOC_STORAGE_REF_TYPE', 'CREDITOR', 'Creditor', 11, '11', 0),
+    ('DOC_STORAGE_REF_TYPE', 'CREDITORINVOICE', 'Creditor invoice', 12, '12', 0),
+    ('DOC_STORAGE_REF_TYPE', 'SERVICEJOB', 'Service job', 13, '13', 0),
+    ('DOC_STORAGE_REF_TYPE', 'RMS_RECORD', 'RMS record', 14, '14', 0),
+    ('DOC_STORAGE_REF_TYPE', 'SALES_ORDER', 'Sales order', 15, '15', 0),
+    ('DOC_STORAGE_REF_TYPE', 'DEBTOR_INVOICE', 'Debtor invoice', 16, '16', 0),
+    ('DOC_STORAGE_REF_TYPE', 'ISSUES', 'Issues', 17, '17', 0),
+    ('DOC_STORAGE_REF_TYPE', 'CUSTOMER_ORDER', 'Customer order', 18, '18', 0),
+    ('DOC_STORAGE_REF_TYPE', 'ASSETS', 'Assets', 19, '19', 0),
+    ('DOC_STORAGE_REF_TYPE', 'PURCHASE_ORDER', 'Purchase order', 20, '20', 0),
+    ('DOC_STORAGE_REF_TYPE', 'CONSIGNMENT', 'Consignment', 21, '21', 0)
+GO
+-- DOC_STORAGE_DOC_TYPE (e_DocumentStorage_DocType): clsDocumentStorage.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('DOC_STORAGE_DOC_TYPE', 'THIRDPARTYINVOICE', 'Third party invoice', 1, '1', 0)
+GO
+-- FIELD_VALIDATION_TYPE (eFieldValidationType): clsCustomExtender (by Code).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('FIELD_VALIDATION_TYPE', '1', 'Required', 1, '1', 0),
+    ('FIELD_VALIDATION_TYPE', '2', 'Max length', 2, '2', 0),
+    ('FIELD_VALIDATION_TYPE', '3', 'Min length', 3, '3', 0)
+GO
+-- FORM_MODIFIER_CONTEXT (eFormModifierContext): clsCommonFunctions.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('FORM_MODIFIER_CONTEXT', 'NONE', 'None', 0, '0', 0),
+    ('FORM_MODIFIER_CONTEXT', 'POS', 'POS', 1, '1', 0)
+GO
+-- ICS_FORMS_REPORT_DESTINATION (enumICSFormsOutputDestination): clsICSForms, clsPrintManifest.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('ICS_FORMS_REPORT_DESTINATION', 'UNKNOWN', 'Unknown', 0, '0', 0),
+    ('ICS_FORMS_REPORT_DESTINATION', 'PREVIEWWINDOW', 'Preview window', 1, '1', 0),
+    ('ICS_FORMS_REPORT_DESTINATION', 'DIRECTTOPRINTER', 'Direct to printer', 2, '2', 0),
+    ('ICS_FORMS_REPORT_DESTINATION', 'SAVETOPDF', 'Save to PDF', 4, '4', 0),
+    ('ICS_FORMS_REPORT_DESTINATION', 'SAVETOHTML', 'Save to HTML', 5, '5', 0),
+    ('ICS_FORMS_REPORT_DESTINATION', 'APPENDEDREPORT', 'Appended report', 1024, '1024', 0)
+GO
+-- ICS_FORMS_REPORT_FORMAT (enumICSFormsReportFormat): clsICSForms.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('ICS_FORMS_REPORT_FORMAT', 'UNKNOWN', 'Unknown', 0, '0', 0),
+    ('ICS_FORMS_REPORT_FORMAT', 'LEGACY', 'Legacy', 1, '1', 0),
+    ('ICS_FORMS_REPORT_FORMAT', 'DATAWIZARD', 'Data wizard', 10, '10', 0)
+GO
+-- ICS_FORMS_REPORT_ITEM (enumICSFormsReportItem): clsICSForms and the mail builders by NumField1; clsCustomExtender by Code.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('ICS_FORMS_REPORT_ITEM', '0', 'Unknown', 0, '0', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1', 'Asset', 1, '1', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1000', 'Consignment label', 1000, '1000', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1001', 'Consignment', 1001, '1001', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1002', 'Manifest line haul', 1002, '1002', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1003', 'Manifest local', 1003, '1003', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1004', 'Manifest pick slip', 1004, '1004', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1005', 'Web batch summary', 1005, '1005', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1006', 'Web consignment', 1006, '1006', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1007', 'Pre delivery confirmation', 1007, '1007', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1008', 'TMS POD', 1008, '1008', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1009', 'Manual consignment label', 1009, '1009', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1010', 'Consign pre delivery', 1010, '1010', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1011', 'Pickup notification', 1011, '1011', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1012', 'Manifest consignment non scanned alert', 1012, '1012', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1013', 'Consignment audit log', 1013, '1013', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1014', 'Consignment label returns', 1014, '1014', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1015', 'Consignment in transit alert', 1015, '1015', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1016', 'Web consignment copy', 1016, '1016', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1017', 'Manifest fatigue management', 1017, '1017', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1018', 'Pre delivery conf HTML', 1018, '1018', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1019', 'Consignment job sheet', 1019, '1019', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1020', 'Manifest load plan local', 1020, '1020', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1021', 'Manifest load plan line haul', 1021, '1021', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1022', 'TMS POP', 1022, '1022', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1023', 'Consignment quote', 1023, '1023', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1100', 'TMS invoice detailed', 1100, '1100', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1101', 'TMS invoice consolidated', 1101, '1101', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1102', 'TMS credit note', 1102, '1102', 0),
+    ('ICS_FORMS_REPORT_ITEM', '1103', 'TMS invoice summary', 1103, '1103', 0),
+    ('ICS_FORMS_REPORT_ITEM', '4000', 'Purchase order print', 4000, '4000', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7000', 'Package label', 7000, '7000', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7001', 'Package label lines', 7001, '7001', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7002', 'Sales order', 7002, '7002', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7003', 'Sales order despatch docket', 7003, '7003', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7004', 'Sales order picking slip', 7004, '7004', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7005', 'Sales order invoice', 7005, '7005', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7006', 'POS sales order invoice', 7006, '7006', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7007', 'POS layby invoice', 7007, '7007', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7008', 'POS till variance', 7008, '7008', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7009', 'Sales order quote', 7009, '7009', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7010', 'POS sales summary', 7010, '7010', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7011', 'POS department summary', 7011, '7011', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7012', 'POS staff summary', 7012, '7012', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7013', 'POS daily summary', 7013, '7013', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7014', 'POSEOD cash', 7014, '7014', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7015', 'POS sales hourly', 7015, '7015', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7016', 'POS sales total actually', 7016, '7016', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7017', 'Product barcode label', 7017, '7017', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7018', 'Product stock label', 7018, '7018', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7019', 'IMS delivery run report', 7019, '7019', 0),
+    ('ICS_FORMS_REPORT_ITEM', '7020', 'Product barcode label small', 7020, '7020', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8000', 'WMS invoice', 8000, '8000', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8001', 'WMS picking slip', 8001, '8001', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8002', 'WMS despatch docket', 8002, '8002', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8003', 'WMS credit note', 8003, '8003', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8004', 'WMS stock movement kit pick', 8004, '8004', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8005', 'WMS consignment allocators docket', 8005, '8005', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8006', 'WMS invoice summary', 8006, '8006', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8007', 'WMS bulk pick slip', 8007, '8007', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8008', 'WMS bulk pick despatch docket', 8008, '8008', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8009', 'WMS bulk pick dangerous goods', 8009, '8009', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8010', 'WMS stock order receipt label', 8010, '8010', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8011', 'WMS stock order receipt docket', 8011, '8011', 0),
+    ('ICS_FORMS_REPORT_ITEM', '8012', 'WMS pallet despatch document', 8012, '8012', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9000', 'Fin bank reconciliation', 9000, '9000', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9100', 'Fin debtor manual invoice', 9100, '9100', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9101', 'Third party invoice', 9101, '9101', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9102', 'Invoice state summary', 9102, '9102', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9103', 'Fin debtor manual credit note', 9103, '9103', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9104', 'Fin debtor manual quote', 9104, '9104', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9105', 'Fin debtor sales order invoice', 9105, '9105', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9106', 'Fin debtor sales order credit note', 9106, '9106', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9107', 'Fin debtor statement', 9107, '9107', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9108', 'Fin consign child cust summary', 9108, '9108', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9109', 'Fin general journal', 9109, '9109', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9110', 'Fin general journal distribution', 9110, '9110', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9111', 'Fin creditor payment remittance', 9111, '9111', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9112', 'Fin creditor payment voucher', 9112, '9112', 0),
+    ('ICS_FORMS_REPORT_ITEM', '9113', 'Fin payout', 9113, '9113', 0),
+    ('ICS_FORMS_REPORT_ITEM', '15000', 'Input VAT report', 15000, '15000', 0),
+    ('ICS_FORMS_REPORT_ITEM', '15001', 'Output VAT report', 15001, '15001', 0),
+    ('ICS_FORMS_REPORT_ITEM', '15002', 'Inventory VAT report', 15002, '15002', 0)
+GO
+-- IMAGE_DOCUMENT_TYPE (eImageDocType): clsImageSize (by NumField5).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1], [NumField5]) VALUES
+    ('IMAGE_DOCUMENT_TYPE', 'PRODUCT', 'Product', 1, '1', 0, 1),
+    ('IMAGE_DOCUMENT_TYPE', 'INVOICESIGNATURE', 'Invoice signature', 2, '2', 0, 2),
+    ('IMAGE_DOCUMENT_TYPE', 'POD', 'POD', 3, '3', 0, 3),
+    ('IMAGE_DOCUMENT_TYPE', 'TRIPANSSIGNATURE', 'Trip ans signature', 4, '4', 0, 4),
+    ('IMAGE_DOCUMENT_TYPE', 'OTHER', 'Other', 5, '5', 0, 5),
+    ('IMAGE_DOCUMENT_TYPE', 'RMS_RECORD', 'RMS record', 6, '6', 0, 6),
+    ('IMAGE_DOCUMENT_TYPE', 'SCALE', 'SCALE', 7, '7', 0, 7),
+    ('IMAGE_DOCUMENT_TYPE', 'EQUIPMENT', 'Equipment', 8, '8', 0, 8),
+    ('IMAGE_DOCUMENT_TYPE', 'DEBTOR', 'Debtor', 9, '9', 0, 9),
+    ('IMAGE_DOCUMENT_TYPE', 'WAREHOUSE', 'Warehouse', 10, '10', 0, 10),
+    ('IMAGE_DOCUMENT_TYPE', 'CONSIGNMENTPHOTO', 'Consignment photo', 11, '11', 0, 11),
+    ('IMAGE_DOCUMENT_TYPE', 'PRODUCTSALESGROUP', 'Product sales group', 12, '12', 0, 12)
+GO
+-- IMAGE_FORMAT (eImageFormat): clsImageSize.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('IMAGE_FORMAT', 'GIF', 'Gif', 1, '1', 0),
+    ('IMAGE_FORMAT', 'TIFF', 'Tiff', 2, '2', 0),
+    ('IMAGE_FORMAT', 'JPEG', 'Jpeg', 3, '3', 0),
+    ('IMAGE_FORMAT', 'BMP', 'Bmp', 4, '4', 0),
+    ('IMAGE_FORMAT', 'PNG', 'Png', 5, '5', 0)
+GO
+-- MANIFEST_SMS_STATUS (EnumManifestSmsStatus): clsSendSMS_MessageMedia.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('MANIFEST_SMS_STATUS', 'UNKNOWN', 'Unknown', 0, '0', 0),
+    ('MANIFEST_SMS_STATUS', 'MANIFESTNOTIFYSENT', 'Manifest notify sent', 1, '1', 0),
+    ('MANIFEST_SMS_STATUS', 'MANIFESTNEXTJOBSENT', 'Manifest next job sent', 2, '2', 0),
+    ('MANIFEST_SMS_STATUS', 'MANIFESTNEXTJOBFAILED', 'Manifest next job failed', 3, '3', 0)
+GO
+-- TEMPLATE_GROUP (EnumTemplateGroup): clsDocumentTemplate.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('TEMPLATE_GROUP', 'DEBTOR', 'Debtor', 1, '1', 0),
+    ('TEMPLATE_GROUP', 'SUPPORT', 'Support', 2, '2', 0),
+    ('TEMPLATE_GROUP', 'COMPANYINFO', 'Company info', 3, '3', 0),
+    ('TEMPLATE_GROUP', 'PROSPECT', 'Prospect', 4, '4', 0)
+GO
+-- TELEPHONE_TYPE (TelephoneType): clsTelephoneVar and clsMailMerge_SQLStatement (by FlagField1); clsCustomerOrder reads the Code as a number.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1], [FlagField3]) VALUES
+    ('TELEPHONE_TYPE', '0', 'Telephone', 0, '0', 0, 0),
+    ('TELEPHONE_TYPE', '1', 'Fax', 1, '1', 1, 0)
+GO
+-- TYREREPAIR_STATUS (eTyreRepairStatus): clsTyreRepairStatusVar, clsTyreRepairs.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('TYREREPAIR_STATUS', 'ENTERED', 'Entered', 1, '1', 0),
+    ('TYREREPAIR_STATUS', 'REPAIRED', 'Repaired', 2, '2', 0),
+    ('TYREREPAIR_STATUS', 'COMPLETED', 'Completed', 3, '3', 0),
+    ('TYREREPAIR_STATUS', 'CANCELLED', 'Cancelled', 9, '9', 0)
+GO
+-- TASKPREVFOLLMONTH (eTaskPrevFollMonth): clsTaskPrevFollMonthVar.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('TASKPREVFOLLMONTH', 'RUNASRESCHEDULED', 'Run as rescheduled', 1, '1', 0)
+GO
+-- COST_DISPLAY_METHOD (EnumCostDiplayMethod): clsCostDisplayMethodVar.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('COST_DISPLAY_METHOD', 'LASTLANDEDCOST', 'Last landed cost', 1, '1', 0),
+    ('COST_DISPLAY_METHOD', 'LASTPURCHASECOST', 'Last purchase cost', 2, '2', 0)
+GO
+-- ICS_SYSTEM_MODULE (enumICSModules): clsModulesInstalled (FlagField1 1 when the site has the module).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('ICS_SYSTEM_MODULE', 'TRANSPORT', 'Transport', 1, '1', 0),
+    ('ICS_SYSTEM_MODULE', 'REPAIRSANDMAINTENANCE', 'Repairs and maintenance', 2, '2', 0),
+    ('ICS_SYSTEM_MODULE', 'CRM', 'CRM', 3, '3', 0),
+    ('ICS_SYSTEM_MODULE', 'PURCHASING', 'Purchasing', 4, '4', 0),
+    ('ICS_SYSTEM_MODULE', 'MANUFACTURING', 'Manufacturing', 5, '5', 0),
+    ('ICS_SYSTEM_MODULE', 'FORMULATION', 'Formulation', 6, '6', 0),
+    ('ICS_SYSTEM_MODULE', 'INVENTORY', 'Inventory', 7, '7', 0),
+    ('ICS_SYSTEM_MODULE', 'WAREHOUSE', 'Warehouse', 8, '8', 0),
+    ('ICS_SYSTEM_MODULE', 'FINANCIAL', 'Financial', 9, '9', 0),
+    ('ICS_SYSTEM_MODULE', 'ASSETS', 'Assets', 10, '10', 0),
+    ('ICS_SYSTEM_MODULE', 'SUPPORT', 'Support', 11, '11', 0),
+    ('ICS_SYSTEM_MODULE', 'MOBILEINTERFACE', 'Mobile interface', 12, '12', 0),
+    ('ICS_SYSTEM_MODULE', 'FATIGUE', 'Fatigue', 13, '13', 0),
+    ('ICS_SYSTEM_MODULE', 'ET', 'ET', 14, '14', 0),
+    ('ICS_SYSTEM_MODULE', 'BULKEMAILING', 'Bulk emailing', 15, '15', 0),
+    ('ICS_SYSTEM_MODULE', 'THAIFINANCE', 'Thai finance', 16, '16', 0),
+    ('ICS_SYSTEM_MODULE', 'RECORDS', 'Records', 17, '17', 0),
+    ('ICS_SYSTEM_MODULE', 'ICS_SMS', 'ICS SMS', 18, '18', 0),
+    ('ICS_SYSTEM_MODULE', 'GLOBALDIRECTORY', 'Global directory', 19, '19', 0),
+    ('ICS_SYSTEM_MODULE', 'ENUMICSTHAIGST', 'Enum ICS thai GST', 20, '20', 0),
+    ('ICS_SYSTEM_MODULE', 'BOOKKEEPER_AU', 'BOOKKEEPER AU', 21, '21', 0),
+    ('ICS_SYSTEM_MODULE', 'SALES', 'Sales', 22, '22', 0),
+    ('ICS_SYSTEM_MODULE', 'THAI_TAX', 'Thai tax', 23, '23', 0),
+    ('ICS_SYSTEM_MODULE', 'SELRERIXTHAILAND1_6_2_168', 'Selrerix thailand1 6 2 168', 24, '24', 0),
+    ('ICS_SYSTEM_MODULE', 'CURRENCYMODULE', 'Currency module', 25, '25', 0),
+    ('ICS_SYSTEM_MODULE', 'PAYROLL', 'Payroll', 26, '26', 0),
+    ('ICS_SYSTEM_MODULE', 'LOGISTICS', 'Logistics', 27, '27', 0),
+    ('ICS_SYSTEM_MODULE', 'MODDIVISIONS_ACTIVATED', 'Mod divisions activated', 28, '28', 0),
+    ('ICS_SYSTEM_MODULE', 'CREDIT', 'Credit', 29, '29', 0),
+    ('ICS_SYSTEM_MODULE', 'INSURANCE_REPAIR', 'Insurance repair', 30, '30', 0),
+    ('ICS_SYSTEM_MODULE', 'ACCOUNTING_AUSTRALIA', 'Accounting australia', 31, '31', 0),
+    ('ICS_SYSTEM_MODULE', 'THAILAND', 'THAILAND', 32, '32', 0),
+    ('ICS_SYSTEM_MODULE', 'INTMODULE_COMPANY_LINK', 'Int module company link', 33, '33', 0),
+    ('ICS_SYSTEM_MODULE', 'ENVOY', 'Envoy', 34, '34', 0),
+    ('ICS_SYSTEM_MODULE', 'CONFIRM_PRINT_POST', 'CONFIRM PRINT POST', 35, '35', 0),
+    ('ICS_SYSTEM_MODULE', 'WITHHOLDINGTAX', 'Withholding tax', 36, '36', 0),
+    ('ICS_SYSTEM_MODULE', 'SA_CASHREGISTER', 'SA cash register', 37, '37', 0),
+    ('ICS_SYSTEM_MODULE', 'ADDRESSMNG', 'Address mng', 38, '38', 0),
+    ('ICS_SYSTEM_MODULE', 'TAXATION', 'Taxation', 39, '39', 0)
+GO
+-- SHORT_MONTH_DAY_ACTION (eShortMonthDayAction): cls_TaskSchedule (by Code).
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('SHORT_MONTH_DAY_ACTION', '0', 'Undefined', 0, '0', 0),
+    ('SHORT_MONTH_DAY_ACTION', '1', 'Skip', 1, '1', 0),
+    ('SHORT_MONTH_DAY_ACTION', '2', 'Last day', 2, '2', 0),
+    ('SHORT_MONTH_DAY_ACTION', '3', 'Second last day', 3, '3', 0),
+    ('SHORT_MONTH_DAY_ACTION', '4', 'First day of next month', 4, '4', 0),
+    ('SHORT_MONTH_DAY_ACTION', '5', 'No short month adjust', 5, '5', 0)
+GO
+-- PRICING_TABLE_TYPE_ENUM (enumPricingTableType): clsImport.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('PRICING_TABLE_TYPE_ENUM', 'NONE', 'None', 0, '0', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'FIXED_NOTHING', 'Fixed nothing', 1, '1', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'RATE', 'Rate', 2, '2', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'BASE', 'Base', 3, '3', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'BLANKET', 'Blanket', 4, '4', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'INVOICE', 'INVOICE', 5, '5', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRICING_HEADER', 'PRICING HEADER', 26, '26', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRICING_CODES_MAIN', 'Pricing codes main', 27, '27', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRICING_ITEM', 'Pricing item', 28, '28', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRICING_CALC_METHOD', 'Pricing calc method', 29, '29', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'FLAT_OR_CUMULATIVE', 'Flat or cumulative', 30, '30', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'DEBTOR', 'Debtor', 31, '31', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'CREDITOR', 'CREDITOR', 32, '32', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'CUSTOMER_GROUP', 'CUSTOMER GROUP', 33, '33', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRINCIPAL', 'PRINCIPAL', 34, '34', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'WAREHOUSE', 'WAREHOUSE', 35, '35', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRODUCT', 'Product', 36, '36', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRODUCTSTYLE', 'Product style', 37, '37', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRODUCT_GROUP', 'PRODUCT GROUP', 38, '38', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PRODUCT_TYPE', 'PRODUCT TYPE', 39, '39', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'UNITOFMEASURE', 'Unit of measure', 40, '40', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'PACKAGETYPE', 'PACKAGETYPE', 41, '41', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'CHARGETYPE', 'CHARGETYPE', 42, '42', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'CHARGE_ZONE', 'Charge zone', 43, '43', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'COMMODITY_CODE', 'Commodity code', 44, '44', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'SERVICE', 'Service', 45, '45', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'FREIGHTTYPE', 'Freight type', 46, '46', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'LOADTYPE', 'Load type', 47, '47', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'TRANSPORTMODE', 'Transport mode', 48, '48', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'VEHICLETYPE', 'Vehicle type', 49, '49', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'CARRIER', 'Carrier', 50, '50', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'DRIVER', 'Driver', 51, '51', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'ROUTE', 'Route', 52, '52', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'SENDER_RECEIVER', 'Sender receiver', 53, '53', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'RECEIVER', 'Receiver', 54, '54', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'FROMDEPOT', 'From depot', 55, '55', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'TODEPOT', 'To depot', 56, '56', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'FROMPUDAREA', 'From PUD area', 57, '57', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'TOPUDAREA', 'To PUD area', 58, '58', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'FROMDELIVERYZONE', 'From delivery zone', 59, '59', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'TODELIVERYZONE', 'To delivery zone', 60, '60', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'FROMAREA', 'From area', 61, '61', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'TOAREA', 'To area', 62, '62', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'TOZONE', 'To zone', 63, '63', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'ARRIVE_DEPFROM', 'Arrive dep from', 64, '64', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'SUBCONTRACTORZONE', 'SUBCONTRACTORZONE', 65, '65', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'SUB_CONTRACTOR_CODE', 'Sub contractor code', 66, '66', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'SUB_CONTRACTOR_CHARGE_ACCOUNT', 'Sub contractor charge account', 67, '67', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'STORAGE_LOCATION_TYPE', 'Storage location type', 68, '68', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'TOTALITEM', 'Total item', 69, '69', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'TOTALCUBIC', 'Total cubic', 70, '70', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'VALUEADDINGTYPE', 'Value adding type', 71, '71', 0),
+    ('PRICING_TABLE_TYPE_ENUM', 'RATECARD_RETURN_RECIPROCAL', 'Ratecard return reciprocal', 72, '72', 0)
+GO
+-- SUPPORT_STATUS (eSupportStatus): clsSupport_StatusVariables.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('SUPPORT_STATUS', 'Open', 'Open', 0, '0', 0),
+    ('SUPPORT_STATUS', 'Received', 'Received', 1, '1', 0),
+    ('SUPPORT_STATUS', 'Investigation', 'Investigation', 2, '2', 0),
+    ('SUPPORT_STATUS', 'Specification', 'Specification', 3, '3', 0),
+    ('SUPPORT_STATUS', 'Estimation', 'Estimation', 4, '4', 0),
+    ('SUPPORT_STATUS', 'Quoted', 'Quoted', 5, '5', 0),
+    ('SUPPORT_STATUS', 'Accepted', 'Accepted', 6, '6', 0),
+    ('SUPPORT_STATUS', 'Scheduled', 'Scheduled', 7, '7', 0),
+    ('SUPPORT_STATUS', 'Completed', 'Completed', 8, '8', 0),
+    ('SUPPORT_STATUS', 'QualityControl', 'Quality control', 9, '9', 0),
+    ('SUPPORT_STATUS', 'Rework', 'Rework', 10, '10', 0),
+    ('SUPPORT_STATUS', 'InstalledTest', 'Installed test', 11, '11', 0),
+    ('SUPPORT_STATUS', 'InstalledLive', 'Installed live', 12, '12', 0),
+    ('SUPPORT_STATUS', 'OnHold', 'On hold', 13, '13', 0),
+    ('SUPPORT_STATUS', 'Cancelled', 'Cancelled', 14, '14', 0),
+    ('SUPPORT_STATUS', 'FollowUp', 'Follow up', 15, '15', 0),
+    ('SUPPORT_STATUS', 'Closed', 'Closed', 16, '16', 0)
+GO
+-- SUPPORT_FIN_STATUS (eSupportFinancialStatus): clsSupport_FinStatusVariables.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
+    ('SUPPORT_FIN_STATUS', 'ENTERED', 'Entered', 0, '0', 0),
+    ('SUPPORT_FIN_STATUS', 'SUPPORT', 'Support', 1, '1', 0),
+    ('SUPPORT_FIN_STATUS', 'PRICED', 'Priced', 2, '2', 0),
+    ('SUPPORT_FIN_STATUS', 'READY_TO_INVOICE', 'Ready to invoice', 3, '3', 0),
+    ('SUPPORT_FIN_STATUS', 'INVOICED_COMPLETED', 'Invoiced completed', 4, '4', 0),
+    ('SUPPORT_FIN_STATUS', 'CANCELLED', 'Cancelled', 5, '5', 0)
+GO
 
 -- ==== End of the schema ====

@@ -8,4 +8,5 @@ Public Enum eSalesOrdFinancialStatus
     Invoiced = 4
     Cancelled = 5
     Open = 6
+    Accepted = 7
 End Enum

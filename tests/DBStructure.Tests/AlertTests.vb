@@ -17,14 +17,13 @@ Public Class AlertTests
     Public Sub AConsignmentBookedOnTheVehicleQueuesItsReceiverTheConsignmentCreatedSms()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         ' SMS installed, read in as the calling program does when it starts; the process-wide list is cleared after.
-        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "SMS", ICS_Enums.enumICSModules.SMS, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.SMS)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.SMS, typConnection, True))
             ' The consignment-created alert: its recipients' statement (the type's Value) and its template.
             Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedReceiver', @p0, '', 0, GETDATE(), 0, 0, 0, 0, '', 'Consignment created receiver')",
                                            "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
             Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1)", EnumEmailAndExportType.Consignment_Created_Alert, lStatementID.ToString)
-            TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
             Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
             Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .Message = "Your consignment is booked"}, typConnection))
             ' A consignment booked on the vehicle (Confirmed) with a delivery leg that is not automatic.

@@ -33,10 +33,8 @@ Public Class BankingTests
     <Fact>
     Public Sub ChequesOfARunAreRegisteredAndAReservedOneReportsItsStatus()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lAvailableID As Long = AddParam(typConnection, "CHEQUE_STATUS", "AVAILABLE", 1)
-        Dim lReservedID As Long = AddParam(typConnection, "CHEQUE_STATUS", "RESERVED", 2)
-        AddParam(typConnection, "CHEQUE_STATUS", "USED", 3)
-        AddParam(typConnection, "CHEQUE_STATUS", "VOID", 4)
+        Dim lAvailableID As Long = clsParamVar.GetID(typConnection, "CHEQUE_STATUS", 1, ManageParameters.ReturnTypes.NumField1)
+        Dim lReservedID As Long = clsParamVar.GetID(typConnection, "CHEQUE_STATUS", 2, ManageParameters.ReturnTypes.NumField1)
         Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "CHQ")
         Dim typCheques(2) As cls_ChequeRegister
         For iCtr As Integer = 0 To 2
@@ -47,7 +45,7 @@ Public Class BankingTests
         Dim typCheque As cls_ChequeRegister = clsCheque.GetCheque(" WHERE [ChequeNo] = '000101'", typConnection)
         Assert.Equal(typAccount.ID, typCheque.BankAccountID)
         Assert.Equal(lAvailableID, typCheque.StatusID)
-        Assert.Equal("AVAILABLE", clsChequeStatus.GetChequeStatus("000101", typAccount.ID, typConnection).Description)
+        Assert.Equal("Available", clsChequeStatus.GetChequeStatus("000101", typAccount.ID, typConnection).Description)
         ' Reserving it for a creditor's payment of 75.50.
         Assert.True(typConnection.dbcConnector.ExecSQL(clsCheque.GetSQL_ReserveCheque(typCheque.ID, lReservedID, 5, #3/20/2026#, 75.5D, typConnection)))
         Dim typReserved As cls_ChequeRegister = clsCheque.GetCheque(typCheque.ID, typConnection)
@@ -89,8 +87,8 @@ Public Class BankingTests
     Public Sub POSTakingsAreGatheredIntoNumberedDepositsByAccountDayPaymentTypeAndStore()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
-        Dim lCashID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CASH", ePaymentType.Cash)
-        Dim lCardID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CARD", ePaymentType.CreditCard)
+        Dim lCashID As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.Cash, ManageParameters.ReturnTypes.NumField1)
+        Dim lCardID As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.CreditCard, ManageParameters.ReturnTypes.NumField1)
         Dim lReceiptIDs As New List(Of Long)
         ' Three takings of store 4 on 20 March (two in cash, one by card), and one receipt that no store took.
         For Each objReceipt In {New With {.Method = lCashID, .Store = 4, .Amount = 50D}, New With {.Method = lCashID, .Store = 4, .Amount = 30D},
@@ -127,7 +125,7 @@ Public Class BankingTests
         AddAutoNumber(typConnection, "BANK_RECONCILIATION", "FMS_BankReconciliation", "ReconciliationNo", "BR")
         Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
         Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
-        Dim lCancelledID As Long = AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "CANCELLED", eReconciliationExtraStatus.Cancelled)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "RECONCILIATION_EXTRA_STATUS", eReconciliationExtraStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
         Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
         clsBankRecVariables.Initialise(typConnection)
         ' Interest of 12.50 that the bank paid and the ledger has not yet recorded.
@@ -158,7 +156,6 @@ Public Class BankingTests
         Dim lEnteredID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "ENTERED").ID
         Dim lDistributedID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_STATUS", ManageParameters.ReturnTypes.Code, "DISTRIBUTED").ID
         Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
-        AddParam(typConnection, "JOURNAL_TYPE", "BREC", 14)
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
         Dim lGSTID As Long = LedgerTests.AddGLAccount(typConnection, "2200")
         Dim lInterestID As Long = LedgerTests.AddGLAccount(typConnection, "4500")

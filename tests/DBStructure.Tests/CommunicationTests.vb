@@ -154,10 +154,10 @@ Public Class CommunicationTests
     Public Sub InvoiceMailIsQueuedAsANumberedHeaderWithOneLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
-        Dim lRunTypeID = AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
-        Dim lPendingID = AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        Dim lCreatedID = AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
-        Dim lDetailTypeID = AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
+        Dim lRunTypeID = clsParamVar.GetID(typConnection, "EMAILLOG_RUN_TYPE", EnumEmailLogRunType.Invoice, ManageParameters.ReturnTypes.NumField1)
+        Dim lPendingID = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Pending, ManageParameters.ReturnTypes.NumField1)
+        Dim lCreatedID = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Created, ManageParameters.ReturnTypes.NumField1)
+        Dim lDetailTypeID = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_RUN_TYPE", EnumEmailLogDetailRunType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES ('AUTO_NUMBER', 'EMAIL_LOG_HEADER', 'E-mail log', 'EmailLogHeader', 'RunningNo', 'EL', '', 5, 1)"))
 
         Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42", 3))

@@ -7,7 +7,7 @@ Public Class CompanyTests
     <Fact>
     Public Sub CompanyInfoIsSavedOnceWithItsAddressesAndReadBack()
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
-        Dim lCashID As Long = TestDatabase.AddParam(typConnection, "GST_PAYMENT_METHOD", "CASH", 1)
+        Dim lCashID As Long = clsParamVar.GetID(typConnection, "GST_PAYMENT_METHOD", 1, ManageParameters.ReturnTypes.NumField1)
         Dim typInfo As New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .TradingName = "Acme", .ABN = "12 345 678 901",
                                                  .TelephoneNo = "02 9999 0000", .EmailAddress = "office@acme.test", .GSTTypeID = lCashID}
         typInfo.PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}

@@ -253,11 +253,6 @@ Public Class ConsignmentTests
         TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "UNKNOWN", CInt(clsPreDeliveryConfirmation.enumResult.Unknown))
         Dim lEmailedID As Long = TestDatabase.AddParam(typConnection, "PREDELIVERY_CONFIRM_RESULT", "EMAILED", CInt(clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail))
         ' The e-mail queue's statuses, run types and numbering, and a template for pre-delivery confirmations.
-        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        Dim lCreatedID As Long = TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
-        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @ID", New Hashtable From {{"@ID", lCreatedID}}))
-        TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "PREDELIVERY", EnumEmailLogRunType.PreDeliveryConfirmation)
-        TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "PREDELIVERY", EnumEmailLogDetailRunType.PreDeliveryConfirmation)
         TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('EXPORT_MAILING_TYPE', @Code, 'Pre-delivery confirmation', @Enum)",
                                 New Hashtable From {{"@Code", "PREDELIVERY_CONFIRM"}, {"@Enum", CInt(EnumEmailAndExportType.PreDeliveryConfirmation)}}))

@@ -21,19 +21,19 @@ Public Class CoreLibraryMembersTests
     Public Sub SearchParamIDFillsTheLookupBoxOnlyForOneMatch()
         Dim typConnection = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector, chlHandler = typConnection.chlHandler
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('JOURNAL_TYPE', 'BR', 'Bank reconciliation', 14)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CRM_CATEGORY', 'BR', 'Bank reconciliation', 14)"))
         Dim lBankRecID As Long = dbc.Identity
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('JOURNAL_TYPE', 'PP', 'Prompt payment', 17)"))
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('JOURNAL_TYPE', 'PQ', 'Prompt payment 2', 17)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CRM_CATEGORY', 'PP', 'Prompt payment', 17)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('CRM_CATEGORY', 'PQ', 'Prompt payment 2', 17)"))
         Dim prm = typConnection.prmParameters
         Using box As New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = chlHandler}
-            Assert.Equal(ManageParameters.RecordsFound.OneOnly, prm.SearchParamID("JOURNAL_TYPE", , box, CStr(14)))
+            Assert.Equal(ManageParameters.RecordsFound.OneOnly, prm.SearchParamID("CRM_CATEGORY", , box, CStr(14)))
             Assert.Equal(lBankRecID, box.ID)
             Assert.Equal("BR", box.Code)
             Assert.Equal("Bank reconciliation", box.Description)
         End Using
         Using box As New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = chlHandler}
-            Assert.Equal(ManageParameters.RecordsFound.MoreThanOne, prm.SearchParamID("JOURNAL_TYPE", ManageParameters.SearchParam_Types.NumField1, box, 17))
+            Assert.Equal(ManageParameters.RecordsFound.MoreThanOne, prm.SearchParamID("CRM_CATEGORY", ManageParameters.SearchParam_Types.NumField1, box, 17))
             Assert.Equal(0L, box.ID)
         End Using
         Assert.Equal("", chlHandler.GetMessageHistory())

@@ -6,15 +6,12 @@ Public Class DistributionTests
     ''' folio number a distribution journal takes.
     ''' </summary>
     Friend Shared Function AddDistributionSetUp(ByVal typConnection As clsConnectionVars) As Long
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
         Dim dteStart As New Date(Today.Year, Today.Month, 1)
         Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(New cls_FMS_GL_Calendar With {.YearID = 1, .GLPeriod = dteStart.ToString("yyyyMM"), .PeriodStartDate = dteStart,
             .PeriodEndDate = dteStart.AddMonths(1).AddSeconds(-1), .PeriodName = "This month", .PeriodShortName = "Now", .PeriodStatusID = lOpenID,
             .DebtorsInvoicingStatusID = lOpenID, .CreditorsInvoicesStatusID = lOpenID, .CreditorStatusID = lOpenID, .DebtorStatusID = lOpenID}, typConnection))
         Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
-        AddParam(typConnection, "JOURNAL_TYPE", "DIST", 8)
-        AddParam(typConnection, "JOURNAL_TYPE", "CJNL", 13)
-        AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
         AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
         Return lPeriodID
     End Function
@@ -66,8 +63,6 @@ Public Class DistributionTests
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.chlHandler.UserID)
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "GEN", 1)
-            AddParam(typConnection, "JOURNAL_TYPE", "REVAL", 12)
             Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
             AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
             Dim lManualID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
@@ -104,7 +99,6 @@ Public Class DistributionTests
     Public Sub DebtorJournalsAreDistributedIntoOneJournalWithTheirOwnLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-        AddParam(typConnection, "JOURNAL_TYPE", "DJNL", 6)
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", eDocumentReferenceType.Debtor_Journal)
         AddAutoNumber(typConnection, "DEBTOR_JOURNAL", "FMS_DebtorJournal", "JournalNo", "DJ")
         Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
@@ -132,7 +126,6 @@ Public Class DistributionTests
     Public Sub CreditorJournalsAreDistributedIntoOneJournalWithTheirOwnLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-        AddParam(typConnection, "JOURNAL_TYPE", "CJNLD", 9)
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CJNL", eDocumentReferenceType.Creditor_Journal)
         AddAutoNumber(typConnection, "CREDITOR_JOURNAL", "FMS_CreditorJournal", "JournalNo", "CJ")
         Dim lStockID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
@@ -165,10 +158,7 @@ Public Class DistributionTests
             AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
             Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "MASS", eJournalType.Mass_Transactions_Journal)
-            AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
             Dim lCreditorID As Long
             Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
             Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = Today, .CreditorID = lCreditorID, .TotalAmount = 110, .PaymentReference = "EFT 7", .ExchangeRate = 1}
@@ -207,9 +197,7 @@ Public Class DistributionTests
             AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
             Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
             Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
-            AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "CRCPT", 5)
             Dim lDebtorID As Long
             Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
             Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = Today, .CustomerID = lDebtorID, .TotalAmount = 110, .PaymentReference = "EFT 42", .ExchangeRate = 1, .BatchReferenceNo = ""}
@@ -247,7 +235,6 @@ Public Class DistributionTests
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "DEPR", 18)
             Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DEPR", 17)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
             Dim lDeprID As Long = typConnection.dbcConnector.Identity()
@@ -277,7 +264,6 @@ Public Class DistributionTests
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "DEPR", 18)
             AddParam(typConnection, "DOCUMENT_REF_TYPE", "DEPR", 17)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
             ' A row without an expense account: the client's ledger gives it no lines.
@@ -299,7 +285,7 @@ Public Class DistributionTests
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
         Dim lInventoryMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "INVENTORY_VALUE", 0)
         Dim lIssueMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "OTHER_ISSUE", 0)
-        Dim lJournalTypeID As Long = AddParam(typConnection, "JOURNAL_TYPE", "STOCK", 30)
+        Dim lJournalTypeID As Long = clsParamVar.GetID(typConnection, "JOURNAL_TYPE", eJournalType.GeneralJournal, ManageParameters.ReturnTypes.NumField1)
         ' The stock document type (its ID is the rows' DocumentType): journal type, and the GL matrix of its account.
         Dim lDocTypeID As Long = AddParam(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", "OTHER_ISSUE", lJournalTypeID)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [ID] = @ID", New Hashtable From {{"@MatrixID", lIssueMatrixID}, {"@ID", lDocTypeID}}))

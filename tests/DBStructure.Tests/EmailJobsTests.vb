@@ -13,12 +13,6 @@ Public Class EmailJobsTests
 
     ''' <summary>The statuses and numbering of the queue, the run types of one document, and the EMAIL_TEMPLATE folder.</summary>
     Friend Shared Function PrepareQueue(typConnection As clsConnectionVars, eRunType As EnumEmailLogRunType, eDetailRunType As EnumEmailLogDetailRunType) As String
-        AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        For Each eStatus In {EnumEmailLogDetailStatus.Created, EnumEmailLogDetailStatus.Pending, EnumEmailLogDetailStatus.CreateEmailFailed}
-            AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", eStatus.ToString.ToUpper, eStatus)
-        Next
-        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", eRunType.ToString.ToUpper, eRunType)
-        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", eDetailRunType.ToString.ToUpper, eDetailRunType)
         TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "EmailJobsTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
@@ -179,7 +173,6 @@ Public Class EmailJobsTests
         Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
         AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
         TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
-        AddEnumParam(typConnection, "SUPPORT_STATUS", "OPEN", 0)
         clsSupport_StatusVariables.LoadData(typConnection)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test')"))
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
@@ -206,7 +199,6 @@ Public Class EmailJobsTests
         Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
         AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
         TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
-        AddEnumParam(typConnection, "SUPPORT_STATUS", "Open", 0)
         clsSupport_StatusVariables.LoadData(typConnection)
         Dim lCodeID As Long = AddEnumParam(typConnection, "SUPPORT_TASK_CODE", "ONSITE", 0)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
@@ -276,7 +268,6 @@ Public Class EmailJobsTests
         Dim sDatabase As String = TestDatabase.CreateDatabase()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
         Dim db = typConnection.dbcConnector
-        AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         ' The mailing type's Value names the statement that lists the document's mobile numbers.
         Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_MOBILES', 'SELECT [DestinationTelephoneNo] AS [TelephoneNo] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order mobiles')"))
         Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [TextField1]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @Enum, @Statement, 'MAILMERGE_CUSTOMER_ORDER')",

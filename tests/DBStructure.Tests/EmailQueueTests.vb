@@ -14,10 +14,6 @@ Public Class EmailQueueTests
 
     ''' <summary>The statuses and numbering of the queue, and the EMAIL_TEMPLATE folder holding the template file of the given template ID.</summary>
     Private Shared Function PrepareQueue(typConnection As clsConnectionVars) As String
-        AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        For Each eStatus In {EnumEmailLogDetailStatus.Created, EnumEmailLogDetailStatus.Pending, EnumEmailLogDetailStatus.CreateEmailFailed}
-            AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", eStatus.ToString.ToUpper, eStatus)
-        Next
         TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "EmailQueueTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
@@ -31,11 +27,9 @@ Public Class EmailQueueTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = PrepareQueue(typConnection)
-        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "CRM_NOTES", EnumEmailLogRunType.CRM_Notes)
-        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "CRM_NOTES", EnumEmailLogDetailRunType.CRM_Notes)
         Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CRM_NOTES", EnumEmailAndExportType.CRM_Notes, "MAILMERGE_CRM_NOTES")
         TestDatabase.AddAutoNumber(typConnection, "CRM_NOTES", "CRM_Notes", "TxnNo", "CN")
-        Dim lNoteTypeID As Long = AddEnumParam(typConnection, "CRM_NOTES_TYPE", "GENERAL", 0)
+        Dim lNoteTypeID As Long = clsParamVar.GetID(typConnection, "CRM_NOTES_TYPE", CRM_NotesType.Debtor, ManageParameters.ReturnTypes.NumField1)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
         Dim typNote As New cls_CRM_Notes With {.TxnDate = #2026-06-17#, .Detail = "Call about the renewal", .NotesTypeID = lNoteTypeID,
                                                .AssignedToUserID = clsUser.GetUserID("ANNA", typConnection), .ManagerID = clsUser.GetUserID("BOB", typConnection)}
@@ -86,7 +80,7 @@ Public Class EmailQueueTests
     <Fact>
     Public Sub SmsTemplateIsSavedAndADocumentsSmsIsLoggedOnceWithItsLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPendingID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim lPendingID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Pending, ManageParameters.ReturnTypes.NumField1)
         Dim lTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "CONSIGNMENT", EnumEmailAndExportType.Consignment_ForDebtor)
         Dim typTemplate As New cls_SMSTemplate With {.TemplateName = "Delivery", .TemplateForID = lTypeID, .Message = "Your goods <<CONNOTE>> are on their way", .SMSSetupID = 2}
 
@@ -113,13 +107,8 @@ Public Class EmailQueueTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
         PrepareQueue(typConnection)
-        Dim lCompleteID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "COMPLETE", EnumEmailLogStatus.Complete)
-        Dim lInProgressID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "IN_PROGRESS", EnumEmailLogStatus.InProgress)
-        For Each eStatus In {EnumEmailLogDetailStatus.Manual_Complete, EnumEmailLogDetailStatus.Cancel}
-            AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", eStatus.ToString.ToUpper, eStatus)
-        Next
-        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
-        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
+        Dim lCompleteID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Complete, ManageParameters.ReturnTypes.NumField1)
+        Dim lInProgressID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.InProgress, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42"))
         Dim lHeaderID As Long = CLng(db.GetDataSet("SELECT [ID] FROM [EmailLogHeader]").Tables(0).Rows(0)(0))
         Dim lLineID As Long = CLng(db.GetDataSet("SELECT [ID] FROM [EmailLogLines]").Tables(0).Rows(0)(0))
@@ -140,11 +129,8 @@ Public Class EmailQueueTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
         PrepareQueue(typConnection)
-        Dim lCompleteID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "COMPLETE", EnumEmailLogStatus.Complete)
-        Dim lInProgressID As Long = AddEnumParam(typConnection, "EMAILLOG_STATUS", "IN_PROGRESS", EnumEmailLogStatus.InProgress)
-        AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "CANCEL", EnumEmailLogDetailStatus.Cancel)
-        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
-        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
+        Dim lCompleteID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Complete, ManageParameters.ReturnTypes.NumField1)
+        Dim lInProgressID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.InProgress, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42"))
         Dim lLineID As Long = CLng(db.GetDataSet("SELECT [ID] FROM [EmailLogLines]").Tables(0).Rows(0)(0))
         Assert.True(db.ExecSQL("INSERT INTO [EmailLogLineAddress] ([EmailAddress], [EmailLogLineID], [StatusID]) VALUES ('accounts@acme.test', @ID, 0)", New Hashtable From {{"@ID", lLineID}}))
@@ -167,8 +153,6 @@ Public Class EmailQueueTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = PrepareQueue(typConnection)
-        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "STATEMENT", EnumEmailLogRunType.Statement)
-        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "STATEMENT", EnumEmailLogDetailRunType.Statement)
         Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "DEBTOR_STATEMENT", EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT")
         Dim lAccountsID As Long = AddEnumParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 0)
         Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))
@@ -201,8 +185,6 @@ Public Class EmailQueueTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = PrepareQueue(typConnection)
-        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
-        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
         Dim lMailTypeID As Long = AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice, "MAILMERGE_INVOICE")
         Dim lInvoiceTypeID As Long = AddEnumParam(typConnection, "INVOICE_RECORD_TYPE", "INVOICE", eInvoiceRecordType.Invoice)
         Assert.True(db.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')"))

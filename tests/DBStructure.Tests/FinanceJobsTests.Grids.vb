@@ -44,7 +44,7 @@ Partial Public Class FinanceJobsTests
         Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
         clsBankRecVariables.Initialise(typConnection)
         AddAutoNumber(typConnection, "BANK_RECONCILIATION_STATEMENTNO", "FMS_BankReconciliation", "StatementNo", "ST")
-        Dim lBalancedID As Long = AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "BALANCED", eBankReconciliationStatus.Balanced)
+        Dim lBalancedID As Long = clsParamVar.GetID(typConnection, "BANK_RECONCILIATION_STATUS", eBankReconciliationStatus.Balanced, ManageParameters.ReturnTypes.NumField1)
         Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST0001", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1000, .BankAccountID = typAccount.ID}
         typStatement.Details = {}
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsBankReconciliation.GetSQL_InsertBankReconciliation(typStatement, typConnection)))

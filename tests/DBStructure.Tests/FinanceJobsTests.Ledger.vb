@@ -123,7 +123,7 @@ Partial Public Class FinanceJobsTests
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim l2026ID As Long = clsGL_Calendar.GetBasicDetails(lPeriodID, typConnection).YearID
         Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
-        Dim lBankID As Long = LedgerTests.AddGLAccount(typConnection, "1000", AddParam(typConnection, "GL_ACCOUNT_TYPE", "BAL", 1))
+        Dim lBankID As Long = LedgerTests.AddGLAccount(typConnection, "1000", clsParamVar.GetID(typConnection, "GL_ACCOUNT_TYPE", 1, ManageParameters.ReturnTypes.NumField1))
         Assert.True(clsGL_Year.InsertFMS_GL_Year(New cls_FMS_GL_Year With {.Name = "2025", .StartDate = #1/1/2025#, .EndDate = #12/31/2025#, .NoOfPeriods = 12}, typConnection))
         Dim l2025ID As Long = typConnection.dbcConnector.Identity()
         Dim Save = Function(lYearID As Long, decAmount As Decimal) typConnection.dbcConnector.ExecSQL(clsGLYearlyMovement.GetSQL_Save_YearlyMovement(

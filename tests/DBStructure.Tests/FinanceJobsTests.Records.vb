@@ -177,7 +177,7 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub AccountIsSavedChangedAndItsTypeFoundThroughItsGLAccount()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lBalanceID As Long = AddParam(typConnection, "GL_ACCOUNT_TYPE", "BAL", 1)
+        Dim lBalanceID As Long = clsParamVar.GetID(typConnection, "GL_ACCOUNT_TYPE", 1, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsAccount.InsertFMS_Account(New cls_FMS_Account With {.AccountNo = "1000", .AccountName = "Bank", .AccountTypeID = lBalanceID, .Position = 1, .IsDetailAccount = DBConnector.YesNoType.Yes}, typConnection))
         Dim typAccount As cls_FMS_Account = clsAccount.GetFMS_Account(" WHERE [AccountNo] = '1000'", typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Account] ([GL_AccountNo], [AccountID], [Active]) VALUES ('1000', @ID, 1)", New Hashtable From {{"@ID", typAccount.ID}}))
@@ -267,8 +267,8 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub ChequeIsChangedAndReadBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lAvailableID As Long = AddParam(typConnection, "CHEQUE_STATUS", "AVAILABLE", 1)
-        Dim lVoidID As Long = AddParam(typConnection, "CHEQUE_STATUS", "VOID", 4)
+        Dim lAvailableID As Long = clsParamVar.GetID(typConnection, "CHEQUE_STATUS", 1, ManageParameters.ReturnTypes.NumField1)
+        Dim lVoidID As Long = clsParamVar.GetID(typConnection, "CHEQUE_STATUS", 4, ManageParameters.ReturnTypes.NumField1)
         Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
         Assert.True(clsCheque.InsertCheque(New cls_ChequeRegister With {.ChequeNo = "000100", .BankAccountID = typAccount.ID, .StatusID = lAvailableID}, typConnection))
         Dim typCheque As cls_ChequeRegister = clsCheque.GetCheque(" WHERE [ChequeNo] = '000100'", typConnection)

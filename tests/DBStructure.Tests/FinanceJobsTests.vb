@@ -81,18 +81,18 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub FinanceParameterListsGiveTheRowOfEachKindAndTheKindOfEachRow()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lOnHoldID As Long = AddParam(typConnection, "DEBTOR_ACCOUNT_STATUS", "HOLD", EnumDebtorAccountStatus.OnHold)
-        Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", eInvoiceMethod.Email)
-        Dim lCardID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CARD", ePaymentType.CreditCard)
-        Dim lPaidID As Long = AddParam(typConnection, "PAYMENT_STATUS", "PAID", clsPaymentStatusVar.ePaymentStatus.Paid)
+        Dim lOnHoldID As Long = clsParamVar.GetID(typConnection, "DEBTOR_ACCOUNT_STATUS", EnumDebtorAccountStatus.OnHold, ManageParameters.ReturnTypes.NumField1)
+        Dim lEmailID As Long = clsParamVar.GetID(typConnection, "INVOICE_METHOD", eInvoiceMethod.Email, ManageParameters.ReturnTypes.NumField1)
+        Dim lCardID As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.CreditCard, ManageParameters.ReturnTypes.NumField1)
+        Dim lPaidID As Long = clsParamVar.GetID(typConnection, "PAYMENT_STATUS", clsPaymentStatusVar.ePaymentStatus.Paid, ManageParameters.ReturnTypes.NumField1)
         Dim lManualRunID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
 
-        Assert.Equal("HOLD", New clsDebtorAccountStatusVar(typConnection).GetValue(EnumDebtorAccountStatus.OnHold, ManageParameters.ReturnTypes.Code, typConnection))
+        Assert.Equal("ONHOLD", New clsDebtorAccountStatusVar(typConnection).GetValue(EnumDebtorAccountStatus.OnHold, ManageParameters.ReturnTypes.Code, typConnection))
         Assert.Equal("EMAIL", clsInvoiceMethodVar.GetValue(eInvoiceMethod.Email, typConnection, ManageParameters.ReturnTypes.Code))
         Assert.Equal(eInvoiceMethod.Email, clsInvoiceMethodVar.GetEnumValue(lEmailID, typConnection))
         Dim typPaymentTypes As New clsPaymentTypeVar(typConnection)
         Assert.Equal(lCardID, typPaymentTypes.lPaymentTypeID_CreditCard)
-        Assert.Equal("CARD", clsPaymentTypeVar.GetPaymentType(ePaymentType.CreditCard, ManageParameters.ReturnTypes.Code, typConnection))
+        Assert.Equal("CREDITCARD", clsPaymentTypeVar.GetPaymentType(ePaymentType.CreditCard, ManageParameters.ReturnTypes.Code, typConnection))
         Assert.Equal(ePaymentType.CreditCard, clsPaymentTypeVar.GetEnumValue(lCardID, typConnection))
         Assert.Equal(CStr(lPaidID), New clsPaymentStatusVar(typConnection).GetValue(clsPaymentStatusVar.ePaymentStatus.Paid, ManageParameters.ReturnTypes.ID))
         Assert.Equal(lManualRunID, clsInvoiceRunTypeVar.GetValue(eInvoiceRunType.Manual_Invoice, typConnection))
@@ -100,7 +100,7 @@ Partial Public Class FinanceJobsTests
         Dim typInvoiceTypes As New clsCreditorInvoiceTypeVar(typConnection)
         Assert.Equal("Manual invoice", clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.ManualInvoice, ManageParameters.ReturnTypes.Description, typConnection))
         ' A kind with no row gives nothing.
-        Assert.Equal("", New clsDebtorAccountStatusVar(typConnection).GetValue(EnumDebtorAccountStatus.Closed, ManageParameters.ReturnTypes.Code, typConnection))
+        Assert.Equal("", New clsDebtorAccountStatusVar(typConnection).GetValue(CType(99, EnumDebtorAccountStatus), ManageParameters.ReturnTypes.Code, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -110,10 +110,9 @@ Partial Public Class FinanceJobsTests
         ' The parameters in the order PromptPaymentTests adds them: the payment statuses are kept for the process.
         AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
-        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
-        Dim lCorrectedID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
-        Dim lCorrectingID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lCorrectedID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Corrected, ManageParameters.ReturnTypes.NumField1)
+        Dim lCorrectingID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Correcting, ManageParameters.ReturnTypes.NumField1)
         Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
         Dim lChequeID As Long
         Dim typPayment As cls_FMS_PromptPayment = PromptPaymentTests.NewPayment(typConnection, lChequeID)
@@ -188,7 +187,7 @@ Partial Public Class FinanceJobsTests
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         Dim lInvoiceTypeID As Long = AddParam(typConnection, "INVOICE_RECORD_TYPE", "INV", eInvoiceRecordType.Invoice)
-        Dim lInvoicedID As Long = AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "INVOICED", eSalesOrdFinancialStatus.Invoiced)
+        Dim lInvoicedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Invoiced, ManageParameters.ReturnTypes.NumField1)
         AddAutoNumber(typConnection, clsAutoNumber.SalesOrder, "SalesOrder", "OrderNo", "SO")
         AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Entered", eSalesOrdPhysicalStatus.Entered)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
@@ -232,8 +231,6 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub BinReceiptsAreDatedByTheirDocumentsAndADespatchTakesTheOldestFirst()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddParam(typConnection, "STOCK_TRANSACTION_TYPE", "RECEIPT", StockTransType.STOCKRECEIPT)
-        AddParam(typConnection, "STOCK_TRANSACTION_TYPE", "DESPATCH", StockTransType.STOCKDESPATCH)
         ' Lot LOT-1 of product 5 in bin 9 of warehouse 4, holding the stock already posted by the transactions below.
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (-1, 5, 4, 9, 'LOT-1', 3)"))
         Dim lBatchBinID As Long = typConnection.dbcConnector.Identity()
@@ -317,10 +314,7 @@ Partial Public Class FinanceJobsTests
         ' The parameters in the order PromptPaymentTests adds them: the payment statuses are kept for the process.
         AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
-        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         Dim lChequeID As Long
         Dim typPayment As cls_FMS_PromptPayment = PromptPaymentTests.NewPayment(typConnection, lChequeID)
         typPayment.StatusID = lEnteredID

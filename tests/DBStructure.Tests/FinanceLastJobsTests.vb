@@ -30,7 +30,7 @@ Public Class FinanceLastJobsTests
         Dim lVAT7ID As Long = AddParam(typConnection, "TAX", "VAT7", 7)
         Dim lVAT0ID As Long = AddParam(typConnection, "TAX", "VAT0", 0)
         Dim typInvoice As cls_FMS_InvoiceHeader = SavedManualInvoice(typConnection, typOther, lVAT7ID, lVAT0ID)
-        AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAITAX", ICS_Enums.enumICSModules.Thai_Tax, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.Thai_Tax)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Thai_Tax, typConnection, True))
 
@@ -78,7 +78,7 @@ Public Class FinanceLastJobsTests
         Dim typOriginal As cls_FMS_InvoiceHeader = SavedManualInvoice(typConnection, typOther, lVAT7ID, lVAT0ID)
         Dim typReplacement As cls_FMS_InvoiceHeader = SavedManualInvoice(typConnection, typOther, lVAT7ID, lVAT0ID)
         Dim lReasonID As Long = AddParam(typConnection, "REPLACEMENT_REASON", "Wrong address", 1)
-        AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAITAX", ICS_Enums.enumICSModules.Thai_Tax, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.Thai_Tax)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Thai_Tax, typConnection, True))
             Assert.True(clsInvoiceUpdate.GenerateInvoiceUpdate(New List(Of Long) From {typOriginal.ID}, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
@@ -157,12 +157,12 @@ Public Class FinanceLastJobsTests
     <Fact>
     Public Sub CommittedReceiptWithWithholdingTaxEntersItInTheThaiTaxDetail()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        FinanceRoundSixTests.ClearReceiptTypes()
         ' The parameters in the order ReceivablesTests adds them: clsCashReceipt keeps their IDs for the process.
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Const lPeriodID As Long = 3
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
@@ -200,16 +200,14 @@ Public Class FinanceLastJobsTests
         AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", lGSTID, enumParameterStatus.psACTIVE)
-        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
-        Dim lCancelledID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
         Dim lChequeID As Long
         Dim typPayment As cls_FMS_PromptPayment = PromptPaymentTests.NewPayment(typConnection, lChequeID)
         typPayment.StatusID = lEnteredID
         typPayment.Lines(0).BASCategoryID = lGSTID
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "PPAY", eDocumentReferenceType.PromptPayment)
-        AddParam(typConnection, "ICS_SYSTEM_MODULE", "WTAX", ICS_Enums.enumICSModules.WithholdingTax, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.WithholdingTax)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.WithholdingTax, typConnection, True))
             Assert.True(clsPromptPayment.InsertFMS_PromptPayment(typPayment, typConnection), typConnection.chlHandler.GetMessageHistory())
@@ -240,10 +238,7 @@ Public Class FinanceLastJobsTests
             AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
             Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
             Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "MASS", eJournalType.Mass_Transactions_Journal)
-            AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
             Dim lCreditorID As Long
             Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
             ' The form's number series is added after the invoice's was read, so the process's list is read again, as a setup screen does.

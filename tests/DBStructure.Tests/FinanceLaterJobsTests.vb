@@ -13,10 +13,7 @@ Public Class FinanceLaterJobsTests
         AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", lGSTID, enumParameterStatus.psACTIVE)
-        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         Dim lFirstChequeID As Long
         Dim typPayment As cls_FMS_PromptPayment = PromptPaymentTests.NewPayment(typConnection, lFirstChequeID)
         typPayment.StatusID = lEnteredID
@@ -25,7 +22,7 @@ Public Class FinanceLaterJobsTests
         Dim typCheque As New cls_ChequeRegister With {.ChequeNo = "000101", .BankAccountID = typPayment.BankAccountID, .StatusID = clsChequeStatusVar.GetValue(eChequeStatus.Available, typConnection)}
         Assert.True(clsCheque.InsertCheque(typCheque, typConnection))
         Dim lSecondChequeID As Long = typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_ChequeRegister]").Rows(0)(0)
-        AddParam(typConnection, "ICS_SYSTEM_MODULE", "WTAX", ICS_Enums.enumICSModules.WithholdingTax, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.WithholdingTax)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.WithholdingTax, typConnection, True))
             Assert.True(clsPromptPayment.InsertFMS_PromptPayment(typPayment, typConnection), typConnection.chlHandler.GetMessageHistory())
@@ -376,8 +373,8 @@ Public Class FinanceLaterJobsTests
     <Fact>
     Public Sub SuppliersBankDetailsAreCheckedBeforeAnElectronicPayment()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lEFTID As Long = AddParam(typConnection, "PAYMENT_TYPE", "EFT", ePaymentType.EFT_Manual)
-        Dim lChequeTypeID As Long = AddParam(typConnection, "PAYMENT_TYPE", "CHQ", ePaymentType.Cheque_Manual)
+        Dim lEFTID As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.EFT_Manual, ManageParameters.ReturnTypes.NumField1)
+        Dim lChequeTypeID As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.Cheque_Manual, ManageParameters.ReturnTypes.NumField1)
         Dim typNoBank As New cls_Creditor With {.Code = "C001", .Name = "Bolt Supplies", .PaymentTypeID = lEFTID}
         Dim typWithBank As New cls_Creditor With {.Code = "C002", .Name = "Nut Traders", .PaymentTypeID = lEFTID, .BSB = "062000", .AccountNo = "10001000", .AccountName = "Nut Traders"}
 
@@ -466,7 +463,6 @@ Public Class FinanceLaterJobsTests
         ' The parameters in the order PayablesTests adds them: clsDebtorJournalUpdate keeps their IDs for the process.
         Dim lYearID As Long
         Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
         Dim lDebtorID As Long = AddRow(typConnection, "Debtor", "[DebtorNo], [DebtorName], [CurrentBalance]", "D001", "Acme Stores", 0)
         Dim lEnteredID As Long = clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection)
@@ -512,7 +508,7 @@ Public Class FinanceLaterJobsTests
         Try
             Assert.False(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.THAILAND, typConnection, True))
             Assert.Equal("BAS_GST", clsTax.GetBASTaxCode(typConnection))
-            AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAILAND", ICS_Enums.enumICSModules.THAILAND, 1)
+            CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.THAILAND)
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.THAILAND, typConnection, True))
             Assert.Equal("VAT", clsTax.GetBASTaxCode(typConnection))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -530,10 +526,9 @@ Public Class FinanceLaterJobsTests
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim lYearID As Long
             Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
             Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             Dim lVATID As Long = AddParam(typConnection, "TAX", "VAT7", 7)
-            AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAITAX", ICS_Enums.enumICSModules.Thai_Tax, 1)
+            CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.Thai_Tax)
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Thai_Tax, typConnection, True))
             Dim lCreditorID As Long = AddRow(typConnection, "Creditor", "[Code], [Name], [ABN], [IsMerchant], [CurrentBalance]", "C001", "Siam Traders", "0105551234567", 0, 0)
             Dim typInvoice As New cls_FMS_CreditorInvoice With {.CreditorID = lCreditorID, .InvoiceRef = "TI-55", .InvoiceDate = #3/5/2026#, .DueDate = #4/4/2026#,

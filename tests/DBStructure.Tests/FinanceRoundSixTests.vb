@@ -18,12 +18,12 @@ Public Class FinanceRoundSixTests
     End Sub
 
     ''' <summary>Leaves clsCashReceipt's record and document types to be looked up again (its receipt type at 0 reloads them), so this database's IDs are not kept for the process's later tests.</summary>
-    Private Shared Sub ClearReceiptTypes()
+    Friend Shared Sub ClearReceiptTypes()
         GetType(clsCashReceipt).GetField("_lDebtorTxnTypeID", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
     End Sub
 
     ''' <summary>Leaves clsCreditorPayment's record and document types to be looked up again (its payment type at 0 reloads them), so this database's IDs are not kept for the process's later tests.</summary>
-    Private Shared Sub ClearPaymentTypes()
+    Friend Shared Sub ClearPaymentTypes()
         GetType(clsCreditorPayment).GetField("_lCreditorTxnTypeID_Payment", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0L)
     End Sub
 
@@ -96,7 +96,7 @@ Public Class FinanceRoundSixTests
             .BAS_CategoryID = lVAT7ID, .BasGSTFreeAmount = 20, .RefCode = "KB", .RefName = "City Bank", .ABN = "0107536000315", .Description = "Interest"}
         Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-8", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1127, .BankAccountID = typAccount.ID}
         typStatement.Details = {New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.ReconciliationExtra), .StatementDate = #3/30/2026#, ._ReconciliationExtra = typExtra}}
-        AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAIGST", ICS_Enums.enumICSModules.enumICSThaiGST, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.enumICSThaiGST)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.enumICSThaiGST, typConnection, True))
 
@@ -157,7 +157,7 @@ Public Class FinanceRoundSixTests
         Dim typOriginal As cls_FMS_InvoiceHeader = SavedVATInvoice(typConnection, typOther, lVAT7ID)
         Dim typReplacement As cls_FMS_InvoiceHeader = SavedVATInvoice(typConnection, typOther, lVAT7ID)
         Dim lReasonID As Long = AddParam(typConnection, "REPLACEMENT_REASON", "Wrong address", 1)
-        AddParam(typConnection, "ICS_SYSTEM_MODULE", "THAITAX", ICS_Enums.enumICSModules.Thai_Tax, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.Thai_Tax)
         ClearThaiTaxTypes()
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.Thai_Tax, typConnection, True))
@@ -188,9 +188,9 @@ Public Class FinanceRoundSixTests
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
-        Dim lReceiptTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
-        Dim lDiscountTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "DISCOUNT", eDebtorTransactionRecordType.Settlement_Discount)
-        Dim lAdjustmentTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "ADJUSTMENT", eDebtorTransactionRecordType.Adjustment)
+        Dim lReceiptTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Receipt, ManageParameters.ReturnTypes.NumField1)
+        Dim lDiscountTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Settlement_Discount, ManageParameters.ReturnTypes.NumField1)
+        Dim lAdjustmentTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Adjustment, ManageParameters.ReturnTypes.NumField1)
         Dim lUnallocatedCashID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNCASH", eDocumentReferenceType.UnAllocatedCash)
         Dim lUnallocatedDiscountID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNDISC", eDocumentReferenceType.UnAllocatedDiscount)
         Dim lUnallocatedAdjustmentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNADJ", eDocumentReferenceType.DebtorUnallocatedAdjustment)
@@ -316,8 +316,8 @@ Public Class FinanceRoundSixTests
         AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
-        Dim lPaymentTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
-        Dim lAdjustmentTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "ADJUSTMENT", eCreditorTransactionRecordType.Adjustments)
+        Dim lPaymentTypeID As Long = clsParamVar.GetID(typConnection, "CREDITOR_TXN_RECORD_TYPE", eCreditorTransactionRecordType.Payment, ManageParameters.ReturnTypes.NumField1)
+        Dim lAdjustmentTypeID As Long = clsParamVar.GetID(typConnection, "CREDITOR_TXN_RECORD_TYPE", eCreditorTransactionRecordType.Adjustments, ManageParameters.ReturnTypes.NumField1)
         Dim lUnallocatedPaymentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNPAY", eDocumentReferenceType.UnAllocated_Payment)
         Dim lUnallocatedAdjustmentID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "UNADJ", eDocumentReferenceType.CreditorUnallocatedAdjustment)
         Const lPeriodID As Long = 3
@@ -461,18 +461,15 @@ Public Class FinanceRoundSixTests
     <Fact>
     Public Sub LedgerEnquiriesOfferTheirRecordTypesInTheirOrderToTick()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
-        AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
         Dim lstDebtorTypes As New System.Windows.Forms.CheckedListBox With {.BindingContext = New System.Windows.Forms.BindingContext}
         Dim lstCreditorTypes As New System.Windows.Forms.CheckedListBox With {.BindingContext = New System.Windows.Forms.BindingContext}
 
         Assert.True(clsDebtorTransaction.FillRecordTypesToCheckListbox(lstDebtorTypes, typConnection))
         Assert.True(clsCreditorTransaction.FillRecordTypesToCheckListbox(lstCreditorTypes, typConnection))
 
-        Assert.Equal({"INVOICE", "RECEIPT"}, lstDebtorTypes.Items.Cast(Of Object).Select(Function(o) lstDebtorTypes.GetItemText(o)).ToArray())
+        Assert.Equal({"Invoice", "Journal", "Receipt", "Credit", "Settlement discount", "Debtor journal", "Initial loading", "Withholding tax", "Reverse invoice update", "Reverse credit update", "Adjustment", "Reverse debtor journal"}, lstDebtorTypes.Items.Cast(Of Object).Select(Function(o) lstDebtorTypes.GetItemText(o)).ToArray())
         Assert.Equal(CDec(eDebtorTransactionRecordType.Invoice), CDec(CType(lstDebtorTypes.Items(0), DataRowView)(lstDebtorTypes.ValueMember)))
-        Assert.Equal({"PAYMENT"}, lstCreditorTypes.Items.Cast(Of Object).Select(Function(o) lstCreditorTypes.GetItemText(o)).ToArray())
+        Assert.Equal({"Invoice", "Journal", "Payment", "Credit", "Creditor journal", "Initial loading", "Service invoice", "Withholding tax", "Reverse invoice", "Reverse credit", "Adjustments", "Service adjustment", "Reverse creditor journal"}, lstCreditorTypes.Items.Cast(Of Object).Select(Function(o) lstCreditorTypes.GetItemText(o)).ToArray())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -480,7 +477,7 @@ Public Class FinanceRoundSixTests
     Public Sub CustomerAndSupplierScreensShowWhichDocumentsGoByWhichMethod()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
-        Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
+        Dim lEmailID As Long = clsParamVar.GetID(typConnection, "INVOICE_METHOD", eInvoiceMethod.Email, ManageParameters.ReturnTypes.NumField1)
         Dim lAccountsID As Long = AddParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 1)
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}
         typDebtor.DebtorCommsDetails = {New cls_DebtorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID, .EmailTypeID = lAccountsID}}

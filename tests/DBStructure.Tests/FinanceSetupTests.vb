@@ -110,8 +110,8 @@ Public Class FinanceSetupTests
     <Fact>
     Public Sub GLYearIsSavedWithItsPeriodsAndAClosedLedgerRefusesItsDates()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
-        Dim lClosedID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "CLOSED", 2)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
+        Dim lClosedID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", 2, ManageParameters.ReturnTypes.NumField1)
         Dim typYear As New cls_FMS_GL_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #2/28/2026#, .NoOfPeriods = 2, .StatusID = lOpenID}
         ' January is open; February is open but for debtors' receipts, which are closed.
         typYear._GL_Calendar = {New cls_FMS_GL_Calendar With {.GLPeriod = "202601", .PeriodName = "January", .PeriodShortName = "Jan", .PeriodStartDate = #1/1/2026#, .PeriodEndDate = #1/31/2026#,

@@ -13,9 +13,8 @@ Public Class FinanceTests
     <Fact>
     Public Sub GLPeriodOfADateIsFoundAndAClosedPeriodGivesTheNextOpenOne()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddParam(typConnection, "GL_PERIOD_STATUS", "FUTURE", eGL_Period_Status.FUTURE)
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
-        Dim lClosedID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "CLOSED", eGL_Period_Status.CLOSED)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
+        Dim lClosedID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.CLOSED, ManageParameters.ReturnTypes.NumField1)
         AddPeriod(typConnection, "202601", #1/1/2026#, #1/31/2026#, lClosedID)
         AddPeriod(typConnection, "202602", #2/1/2026#, #2/28/2026#, lOpenID)
         AddPeriod(typConnection, "202603", #3/1/2026#, #3/31/2026#, lOpenID)
@@ -108,11 +107,11 @@ Public Class FinanceTests
     <Fact>
     Public Sub SavedJournalIsNumberedAndItsLinesAreDistributedToTheGL()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
         AddPeriod(typConnection, "202603", #3/1/2026#, #3/31/2026#, lOpenID)
         Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "JNL", eDocumentReferenceType.Journal)
-        Dim lEnteredID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
         AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
 
@@ -155,8 +154,8 @@ Public Class FinanceTests
     <Fact>
     Public Sub EachSubledgerPicksItsOwnOpenPeriod()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
-        Dim lClosedID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "CLOSED", eGL_Period_Status.CLOSED)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
+        Dim lClosedID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.CLOSED, ManageParameters.ReturnTypes.NumField1)
         AddPeriod(typConnection, "202601", #1/1/2026#, #1/31/2026#, lOpenID)
         AddPeriod(typConnection, "202602", #2/1/2026#, #2/28/2026#, lOpenID)
         ' January's debtor receipts are closed while the ledger itself is still open.
@@ -193,7 +192,7 @@ Public Class FinanceTests
         Dim lSalesID As Long = LedgerTests.AddGLAccount(typConnection, "4000")
         Dim lExpenseID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
         Dim lInvoicesID As Long = AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICES", 1)
-        Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
+        Dim lEmailID As Long = clsParamVar.GetID(typConnection, "INVOICE_METHOD", eInvoiceMethod.Email, ManageParameters.ReturnTypes.NumField1)
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}
         typDebtor.DebtorGLAccounts = {New cls_DebtorGLAccount With {.GLAccountID = lSalesID, .GLLocationID = lLocationID}}
         typDebtor.DebtorCommsDetails = {New cls_DebtorCommsDetails With {.ExportMailingTypeID = lInvoicesID, .DeliveryMethodID = lEmailID}}

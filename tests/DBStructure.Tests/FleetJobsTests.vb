@@ -92,9 +92,6 @@ Public Class FleetJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetCachedLists()
         Try
-            For Each eStatus As eTyreRepairStatus In {eTyreRepairStatus.Entered, eTyreRepairStatus.Repaired, eTyreRepairStatus.Completed, eTyreRepairStatus.Cancelled}
-                TestDatabase.AddParam(typConnection, "TYREREPAIR_STATUS", eStatus.ToString.ToUpper, eStatus)
-            Next
             TestDatabase.AddAutoNumber(typConnection, "TYREREPAIRS", "TMS_TyreRepairs", "RepairNo", "TR")
             clsTyreRepairStatusVar.Initialise(typConnection)
             Dim typType As cls_TMS_TyreType = Nothing

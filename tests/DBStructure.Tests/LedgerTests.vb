@@ -18,7 +18,7 @@ Public Class LedgerTests
 
     ''' <summary>A GL year 2026 with one open period, March; returns the period's ID.</summary>
     Friend Shared Function AddOpenMarch(ByVal typConnection As clsConnectionVars) As Long
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsGL_Year.InsertFMS_GL_Year(New cls_FMS_GL_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #12/31/2026#, .NoOfPeriods = 12, .StatusID = lOpenID}, typConnection))
         Dim lYearID As Long = typConnection.dbcConnector.Identity()
         Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = lYearID, .GLPeriod = "202603", .PeriodStartDate = #3/1/2026#, .PeriodEndDate = #3/31/2026#,
@@ -38,12 +38,8 @@ Public Class LedgerTests
         lExpenseID = AddGLAccount(typConnection, "6100")
         lAccruedID = AddGLAccount(typConnection, "2200")
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "JNL", eDocumentReferenceType.Journal)
-        AddParam(typConnection, "JOURNAL_TYPE", "TAX", eJournalType.TaxJournal)
-        Dim lGeneralID As Long = AddParam(typConnection, "JOURNAL_TYPE", "GEN", eJournalType.GeneralJournal)
-        AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
-        lPostedID = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
-        AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "CORRECTING", eJournalReviewProcessStatus.Correcting)
-        AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "CORRECTING_POSTED", eJournalReviewProcessStatus.Correcting_Posted)
+        Dim lGeneralID As Long = clsParamVar.GetID(typConnection, "JOURNAL_TYPE", eJournalType.GeneralJournal, ManageParameters.ReturnTypes.NumField1)
+        lPostedID = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Posted, ManageParameters.ReturnTypes.NumField1)
         AddAutoNumber(typConnection, "PRE_JOURNAL", "FMS_JournalHeader", "FolioNo", "F")
         AddAutoNumber(typConnection, "JOURNAL", "FMS_JournalHeader", "JournalNo", "J")
         AddAutoNumber(typConnection, "JOURNAL_POSTING_BATCHNO", "FMS_JournalHeader", "BatchNo", "B")
@@ -82,7 +78,7 @@ Public Class LedgerTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID As Long
         Dim typJournal As cls_FMS_JournalHeader = SaveAccrual(typConnection, lPeriodID, lLocationID, lExpenseID, lAccruedID, lPostedID)
-        Dim lApprovedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "APPROVED", eJournalReviewProcessStatus.Approved)
+        Dim lApprovedID As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Approved, ManageParameters.ReturnTypes.NumField1)
         Dim lEnteredID As Long = clsJournalHeader.GetFMS_JournalHeader(typJournal.ID, typConnection).ReviewProcessStatusID
 
         ' Asked to approve it from posted, a status it doesn't have, nothing changes.
@@ -197,8 +193,8 @@ Public Class LedgerTests
     Public Sub PeriodIsReadyToCloseOnlyWhenItsLedgersAreDistributedAndItsJournalsPostedOrReviewed()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddOpenMarch(typConnection)
-        Dim lEnteredID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
-        Dim lApprovedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "APPROVED", eJournalReviewProcessStatus.Approved)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lApprovedID As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Approved, ManageParameters.ReturnTypes.NumField1)
         Dim typPeriod As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(" WHERE [ID] = " & lPeriodID, typConnection)
         Assert.True(clsGL_CalendarFunction.IsOKToCloseGLPeriod(typPeriod, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -220,7 +216,7 @@ Public Class LedgerTests
     <Fact>
     Public Sub PeriodFindsThePeriodBeforeItTheSameMonthLastYearAndLastYearsFinalPeriod()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
         ' Periods March and December of 2025, February and March of 2026.
         For Each iYear As Integer In {2025, 2026}
             Assert.True(clsGL_Year.InsertFMS_GL_Year(New cls_FMS_GL_Year With {.Name = CStr(iYear), .StartDate = New Date(iYear, 1, 1), .EndDate = New Date(iYear, 12, 31), .NoOfPeriods = 12, .StatusID = lOpenID}, typConnection))
@@ -264,9 +260,9 @@ Public Class LedgerTests
         Dim lPeriodID As Long = AddOpenMarch(typConnection)
         Dim typPeriod As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(" WHERE [ID] = " & lPeriodID, typConnection)
         Dim lLocationID As Long = AddLocation(typConnection, "HO")
-        Dim lBalanceTypeID As Long = AddParam(typConnection, "GL_ACCOUNT_TYPE", "BAL", 1)
+        Dim lBalanceTypeID As Long = clsParamVar.GetID(typConnection, "GL_ACCOUNT_TYPE", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lBankID As Long = AddGLAccount(typConnection, "1000", lBalanceTypeID)
-        Dim lSalesID As Long = AddGLAccount(typConnection, "4000", AddParam(typConnection, "GL_ACCOUNT_TYPE", "PL", 2))
+        Dim lSalesID As Long = AddGLAccount(typConnection, "4000", clsParamVar.GetID(typConnection, "GL_ACCOUNT_TYPE", 2, ManageParameters.ReturnTypes.NumField1))
         ' Both open the year at 900 and move 100 in March.
         For Each lAccountID As Long In {lBankID, lSalesID}
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_YearlyMovement] ([GLYearID], [GLAccountID], [GLLocationID], [OpeningBalance]) VALUES (@YearID, @AccountID, @LocationID, 900)",

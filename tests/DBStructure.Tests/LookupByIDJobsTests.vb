@@ -29,7 +29,6 @@ Public Class LookupByIDJobsTests
         ForgetCreditorLoadIDs()
         Try
             LedgerTests.AddOpenMarch(typConnection)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "LOAD", eCreditorTransactionRecordType.InitialLoading)
             AddParam(typConnection, "DOCUMENT_REF_TYPE", "CLOAD", eDocumentReferenceType.Creditor_InitialLoading)
             AddParam(typConnection, "RECORD_LOCK_TYPE", "CREDITOR", eRecordLockType.Creditor)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('C001', 'Bolt Supplies', 1)"))

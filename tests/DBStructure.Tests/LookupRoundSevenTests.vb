@@ -49,7 +49,7 @@ Public Class LookupRoundSevenTests
         Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
-        Dim lPricedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "PRI", eSalesOrdFinancialStatus.Priced)
+        Dim lPricedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Priced, ManageParameters.ReturnTypes.NumField1)
         ' Destination 77 is the sender and receiver of warehouse NORTH, which the despatch replenishes on a purchase order.
         TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_Warehouse] ([Code], [Description], [SenderReceiverID]) VALUES ('NORTH', 'North store', 77)")
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5, lPricedID)

@@ -5,7 +5,7 @@ Public Class OpeningBalanceTests
     Public Sub CreditorsOpeningDocumentsArePostedToItsLedgerOnce()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
-        Dim lTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "LOAD", eCreditorTransactionRecordType.InitialLoading)
+        Dim lTxnTypeID As Long = clsParamVar.GetID(typConnection, "CREDITOR_TXN_RECORD_TYPE", eCreditorTransactionRecordType.InitialLoading, ManageParameters.ReturnTypes.NumField1)
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CLOAD", eDocumentReferenceType.Creditor_InitialLoading)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
         Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
@@ -37,7 +37,6 @@ Public Class OpeningBalanceTests
     Public Sub DebtorsOpeningDocumentsArePostedToItsLedger()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "LOAD", eDebtorTransactionRecordType.InitialLoading)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "DLOAD", eDocumentReferenceType.Debtor_InitialLoading)
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores"}
         Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))

@@ -8,7 +8,7 @@ Partial Public Class OrderJobsTests
         TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
         Dim lConfirmedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_PHYSICAL_STATUS", "Confirmed", eSalesOrdPhysicalStatus.Confirmed)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
-        Dim lAcceptedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "Accepted", 7)
+        Dim lAcceptedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Accepted, ManageParameters.ReturnTypes.NumField1)
         Dim typQuote As cls_SalesOrder = SalesQuoteTests.NewOrder(lCartonID)
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
 

@@ -45,7 +45,6 @@ Partial Public Class OrderJobsTests
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)

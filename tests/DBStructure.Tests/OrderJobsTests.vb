@@ -209,7 +209,7 @@ Public Class OrderJobsTests
         Dim tLookups() As Type = {GetType(clsPurchaseCreditStatusVar), GetType(clsPurchaseCreditFinStatusVar), GetType(clsPurchaseCreditTypeVar), GetType(clsPurchaseOrderTypeVar), GetType(clsSalesPriceFieldVar), GetType(clsSalesOrderTypeVar), GetType(clsCustomerOrderPhysicalStatusVariables)}
         ClearLookupCaches(tLookups)
         Try
-            Dim lPriceFieldID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('SALES_PRICE_FIELD', 'ORDDATE', 'Order date', 'OrderDate', 1)", Nothing)
+            Dim lPriceFieldID As Long = clsParamVar.GetID(typConnection, "SALES_PRICE_FIELD", eSalesPriceField.OrderDate, ManageParameters.ReturnTypes.NumField1)
             ' Sales order types: the default, the counter sales default, a made-to-order type that matches products, a unique-chassis type.
             Dim lTypeIDs As New Dictionary(Of String, Long)
             For Each sType As String In {"STD 1 0 0 0 0", "CS 0 0 0 1 0", "MTO 0 1 1 0 0", "CHASSIS 0 0 0 0 1"}
@@ -257,7 +257,6 @@ Public Class OrderJobsTests
     <Fact>
     Public Sub LabelTakesItsLayoutFromTheDesignedControlKeepingAttributesAlreadySet()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "POS_ATTRIBUTE_REFERENCE", "POSLabel", CInt(ePOSAttributeReference.POS_Label))
         Dim typLabel As New cls_POSLabel(typConnection) With {.POSGroupID = 1, .Name = "lblTotal", .Description = "Total"}
         typLabel.UpdateAttribute("Text", "Grand total", 0)
         Using lblDesigned As New System.Windows.Forms.Label With {.Text = "Total", .Left = 5, .Top = 7, .Width = 120, .Height = 30, .BackColor = System.Drawing.Color.Red,

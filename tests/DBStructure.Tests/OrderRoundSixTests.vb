@@ -109,11 +109,6 @@ Public Class OrderRoundSixTests
     <Fact>
     Public Sub ScreenItemsRenamedAreSavedUnderTheirNewNamesWithTheirChangedAttribute()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        For Each kv In {New KeyValuePair(Of String, ePOSAttributeReference)("POSGroup", ePOSAttributeReference.POS_Group), New KeyValuePair(Of String, ePOSAttributeReference)("POSProduct", ePOSAttributeReference.POS_Product),
-                        New KeyValuePair(Of String, ePOSAttributeReference)("POSTextbox", ePOSAttributeReference.POS_Textbox), New KeyValuePair(Of String, ePOSAttributeReference)("POSImage", ePOSAttributeReference.POS_Image),
-                        New KeyValuePair(Of String, ePOSAttributeReference)("POSGrid", ePOSAttributeReference.POS_Grid), New KeyValuePair(Of String, ePOSAttributeReference)("POSTreeList", ePOSAttributeReference.POS_TreeList)}
-            TestDatabase.AddParam(typConnection, "POS_ATTRIBUTE_REFERENCE", kv.Key, CInt(kv.Value))
-        Next
         Dim typGroup As New cls_POSGroup(typConnection) With {.Name = "Till", .Description = "Till keys", .POSScreenID = 3}
         Dim typOtherGroup As New cls_POSGroup(typConnection) With {.Name = "Deli", .Description = "Deli keys", .POSScreenID = 3}
         typGroup.Save()

@@ -325,9 +325,6 @@ Public Class OrderTests
         Dim lStockID As Long = AddStockRow(typConnection)
         Dim typOrder As cls_SalesOrder = NewSalesOrder(AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
         Dim lCancelledID As Long = AddSalesOrderStatus(typConnection, eSalesOrdPhysicalStatus.Cancelled)
-        For Each eStatus In {eSalesOrdFinancialStatus.NonInvoiced, eSalesOrdFinancialStatus.Cancelled}
-            TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eStatus.ToString(), CInt(eStatus))
-        Next
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         Dim typFinancialStatuses As New clsSalesOrderFinancialStatusVariables(typConnection)
         typOrder.FinancialStatusID = clsSalesOrderFinancialStatusVariables.GetStatusID(eSalesOrdFinancialStatus.NonInvoiced, typConnection)

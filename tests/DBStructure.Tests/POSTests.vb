@@ -1,16 +1,6 @@
 ''' <summary>Point of sale: the screens' groups and controls with their attributes, products, parked sales and the activity log, on the stand-in database.</summary>
 Public Class POSTests
 
-    ''' <summary>The POS_ATTRIBUTE_REFERENCE parameters: one a kind of screen item, its table name as Code and its ePOSAttributeReference as NumField1.</summary>
-    Private Shared Sub AddAttributeReferences(ByVal typConnection As clsConnectionVars)
-        For Each kv In {New KeyValuePair(Of String, ePOSAttributeReference)("POSGroup", ePOSAttributeReference.POS_Group), New KeyValuePair(Of String, ePOSAttributeReference)("POSProduct", ePOSAttributeReference.POS_Product),
-                        New KeyValuePair(Of String, ePOSAttributeReference)("POSFunction", ePOSAttributeReference.POS_Function), New KeyValuePair(Of String, ePOSAttributeReference)("POSLabel", ePOSAttributeReference.POS_Label),
-                        New KeyValuePair(Of String, ePOSAttributeReference)("POSTextbox", ePOSAttributeReference.POS_Textbox), New KeyValuePair(Of String, ePOSAttributeReference)("POSImage", ePOSAttributeReference.POS_Image),
-                        New KeyValuePair(Of String, ePOSAttributeReference)("POSGrid", ePOSAttributeReference.POS_Grid), New KeyValuePair(Of String, ePOSAttributeReference)("POSTreeList", ePOSAttributeReference.POS_TreeList)}
-            TestDatabase.AddParam(typConnection, "POS_ATTRIBUTE_REFERENCE", kv.Key, CInt(kv.Value))
-        Next
-    End Sub
-
     ''' <summary>A group on screen 3, saved as the screen designer saves it; returns it.</summary>
     Private Shared Function AddGroup(ByVal typConnection As clsConnectionVars, ByVal sName As String) As cls_POSGroup
         Dim typGroup As New cls_POSGroup(typConnection) With {.Name = sName, .Description = sName & " keys", .POSScreenID = 3}
@@ -21,7 +11,6 @@ Public Class POSTests
     <Fact>
     Public Sub GroupIsSavedOnItsScreenAndFoundByID()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAttributeReferences(typConnection)
         AddGroup(typConnection, "Drinks")
         Dim typGroup As cls_POSGroup = AddGroup(typConnection, "Snacks")
 
@@ -36,7 +25,6 @@ Public Class POSTests
     <Fact>
     Public Sub FunctionIsSavedWithItsAttributesChangedAndDeleted()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAttributeReferences(typConnection)
         Dim typGroup As cls_POSGroup = AddGroup(typConnection, "Tender")
         Dim typFunction As New cls_POSFunction(typConnection) With {.POSGroupID = typGroup.ID, .Name = "Cash", .Description = "Pay in cash"}
         typFunction.UpdateAttribute("Text", "CASH", 0)
@@ -65,7 +53,6 @@ Public Class POSTests
     <Fact>
     Public Sub ScreenControlsAreSavedOnTheirGroupWithTheirAttributesAndDeleted()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAttributeReferences(typConnection)
         Dim lGroupID As Long = AddGroup(typConnection, "Till").ID
         Dim typLabel As New cls_POSLabel(typConnection) With {.POSGroupID = lGroupID, .Name = "lblTotal", .Description = "Total"}
         Dim typGrid As New cls_POSGrid(typConnection) With {.POSGroupID = lGroupID, .Name = "grdLines", .Description = "Lines", .SQLStatementName = "grdPOSLines"}
@@ -108,7 +95,6 @@ Public Class POSTests
     <Fact>
     Public Sub ProductIsPlacedInAGroupAndFoundThroughIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddAttributeReferences(typConnection)
         Dim lGroupID As Long = AddGroup(typConnection, "Bakery").ID
         Dim typProduct As New cls_POSProduct(typConnection) With {.ProductID = 31, .Name = "Bread", .Description = "White loaf", .SQLFilter = ""}
         typProduct.Save()

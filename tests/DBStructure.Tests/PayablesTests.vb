@@ -52,11 +52,12 @@ Public Class PayablesTests
     <Fact>
     Public Sub CommittedPaymentIsNumberedAndSettlesTheInvoiceInTheCreditorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        FinanceRoundSixTests.ClearPaymentTypes()
         AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
         AddAutoNumber(typConnection, "CREDITOR_PAYMENT", "FMS_CreditorPaymentsHeader", "PaymentNo", "CP")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
         Dim lPaymentDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CPAY", eDocumentReferenceType.Creditor_Payment)
-        Dim lPaymentTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
+        Dim lPaymentTxnTypeID As Long = clsParamVar.GetID(typConnection, "CREDITOR_TXN_RECORD_TYPE", eCreditorTransactionRecordType.Payment, ManageParameters.ReturnTypes.NumField1)
         Const lPeriodID As Long = 3
         Dim lCreditorID As Long
         Dim typInvoice As cls_FMS_CreditorInvoice = PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
@@ -88,7 +89,7 @@ Public Class PayablesTests
 
     ''' <summary>Opens GL year 2026 and its period 202603 for every ledger; returns the period's ID and the year's.</summary>
     Friend Shared Function OpenMarch2026(ByVal typConnection As clsConnectionVars, ByRef lYearID As Long) As Long
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Year] ([Name], [StartDate], [EndDate], [NoOfPeriods], [LastUpdated]) VALUES ('2026', '2026-01-01', '2026-12-31', 12, '2026-01-01')"))
         lYearID = typConnection.dbcConnector.Identity()
         Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = lYearID, .GLPeriod = "202603", .PeriodStartDate = #3/1/2026#, .PeriodEndDate = #3/31/2026#,
@@ -115,7 +116,7 @@ Public Class PayablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lYearID As Long
         Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
-        Dim lJournalTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
+        Dim lJournalTxnTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", 6, ManageParameters.ReturnTypes.NumField1)
         Dim lJournalDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 0)"))
         Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
@@ -331,7 +332,7 @@ Public Class PayablesTests
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim lYearID As Long
             Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
-            Dim lInvoiceTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
+            Dim lInvoiceTxnTypeID As Long = clsParamVar.GetID(typConnection, "CREDITOR_TXN_RECORD_TYPE", eCreditorTransactionRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
             Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             Dim lCreditorID As Long
             Dim typInvoice As cls_FMS_CreditorInvoice = MerchantInvoice(typConnection, -110, lCreditorID)
@@ -365,7 +366,6 @@ Public Class PayablesTests
             AddAutoNumber(typConnection, "CREDITOR_INVOICE", "FMS_CreditorInvoice", "InvoiceNo", "CI")
             Dim lYearID As Long
             OpenMarch2026(typConnection, lYearID)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
             AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             ' The reversal's update variables read the default tax.
             AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
@@ -470,7 +470,6 @@ Public Class PayablesTests
             AddAutoNumber(typConnection, clsAutoNumber.CreditorServiceInvoice, "FMS_CreditorInvoice", "InvoiceNo", "CS")
             Dim lYearID As Long
             Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
             AddParam(typConnection, "DOCUMENT_REF_TYPE", "CINV", eDocumentReferenceType.Creditor_Invoice)
             AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [IsMerchant], [CurrentBalance]) VALUES ('C001', 'Bolt Supplies', 1, 0)"))

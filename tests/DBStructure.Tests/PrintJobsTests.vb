@@ -46,7 +46,7 @@ Public Class PrintJobsTests
     Friend Shared Function SeedCashReceipt(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Dim lInvoiceDocTypeID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
-        Dim lPaymentTypeID As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "EFT", ePaymentType.EFT_Manual)
+        Dim lPaymentTypeID As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.EFT_Manual, ManageParameters.ReturnTypes.NumField1)
         Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D007', 'Acme Stores')"))
         Dim lDebtorID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES ('INV0001', '2026-03-10', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))

@@ -3,10 +3,7 @@ Public Class PromptPaymentTests
 
     ''' <summary>A payment of 110.00 (10.00 of it tax) to a plumber, by cheque 000100 of a new bank account.</summary>
     Friend Shared Function NewPayment(ByVal typConnection As clsConnectionVars, ByRef lChequeID As Long) As cls_FMS_PromptPayment
-        Dim lAvailableID As Long = AddParam(typConnection, "CHEQUE_STATUS", "AVAILABLE", 1)
-        AddParam(typConnection, "CHEQUE_STATUS", "RESERVED", 2)
-        AddParam(typConnection, "CHEQUE_STATUS", "USED", 3)
-        AddParam(typConnection, "CHEQUE_STATUS", "VOID", 4)
+        Dim lAvailableID As Long = clsParamVar.GetID(typConnection, "CHEQUE_STATUS", 1, ManageParameters.ReturnTypes.NumField1)
         Dim typAccount As cls_FMS_BankAccount = BankingTests.AddBankAccount(typConnection, "OPS")
         Dim typCheque As New cls_ChequeRegister With {.ChequeNo = "000100", .BankAccountID = typAccount.ID, .StatusID = lAvailableID}
         Assert.True(clsCheque.InsertCheque(typCheque, typConnection))
@@ -25,10 +22,8 @@ Public Class PromptPaymentTests
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
-        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
-        Dim lCancelledID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
         Dim lChequeID As Long
         Dim typPayment As cls_FMS_PromptPayment = NewPayment(typConnection, lChequeID)
         typPayment.StatusID = lEnteredID
@@ -60,12 +55,8 @@ Public Class PromptPaymentTests
         ' The parameters in the order the test above adds them: the payment statuses are kept for the process.
         AddAutoNumber(typConnection, "PROMPT_PAYMENT", "FMS_PromptPayment", "PaymentNo", "PP")
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
-        Dim lEnteredID As Long = AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "ENTERED", ePromptPaymentStatus.Entered)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTED", ePromptPaymentStatus.Corrected)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CORRECTING", ePromptPaymentStatus.Correcting)
-        AddParam(typConnection, "PROMPT_PAYMENT_STATUS", "CANCELLED", ePromptPaymentStatus.Cancelled)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "PROMPT_PAYMENT_STATUS", ePromptPaymentStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         Dim lPeriodID As Long = DistributionTests.AddDistributionSetUp(typConnection)
-        AddParam(typConnection, "JOURNAL_TYPE", "PPAY", 17)
         Dim lDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "PPAY", 16)
         Dim lChequeID As Long
         Dim typPayment As cls_FMS_PromptPayment = NewPayment(typConnection, lChequeID)

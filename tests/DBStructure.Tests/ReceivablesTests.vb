@@ -77,11 +77,12 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub CommittedReceiptIsNumberedAndSettlesTheInvoiceInTheDebtorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        FinanceRoundSixTests.ClearReceiptTypes()
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         Dim lReceiptDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
-        Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Dim lReceiptTxnTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Receipt, ManageParameters.ReturnTypes.NumField1)
         Const lPeriodID As Long = 3
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
@@ -146,14 +147,8 @@ Public Class ReceivablesTests
                                                      eDocumentReferenceType.Creditor_AdjustmentNote, eDocumentReferenceType.PromptPayment, eDocumentReferenceType.BankDeposit}
             dicTypes(eType) = AddParam(typConnection, "DOCUMENT_REF_TYPE", eType.ToString(), eType)
         Next
-        AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "ENTERED", eBankReconciliationStatus.Entered)
-        AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "CANCELLED", eBankReconciliationStatus.Cancelled)
-        AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "ENTERED", eReconciliationExtraStatus.Entered)
-        AddParam(typConnection, "RECONCILIATION_EXTRA_TYPE", "INCOME", eReconciliationExtraType.Income)
-        AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "DISTRIBUTED", eReconciliationExtraStatus.Distributed)
         AddParam(typConnection, "GL_MATRIX_NAME", "BANK_REC_TAX_INCOME", 0)
         AddParam(typConnection, "GL_MATRIX_NAME", "BANK_REC_TAX_EXPENSE", 0)
-        AddParam(typConnection, "RECONCILIATION_EXTRA_TYPE", "EXPENSE", eReconciliationExtraType.Expense)
         Return dicTypes
     End Function
 
@@ -260,7 +255,7 @@ Public Class ReceivablesTests
         AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
         lInvoiceDocTypeID = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "CRN", eDocumentReferenceType.Credit)
-        lInvoiceTxnTypeID = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
+        lInvoiceTxnTypeID = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
         For Each iRecordType As Integer In {1, 2, 4, 5}
             AddParam(typConnection, "INVOICE_RECORD_TYPE", "RT" & iRecordType, iRecordType)
         Next

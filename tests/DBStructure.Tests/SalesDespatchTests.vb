@@ -113,10 +113,7 @@ Public Class SalesDespatchTests
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         Dim lCartonID, lBatchBinID As Long
         Dim lProductID As Long = SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
-        ' The financial statuses are looked up by their Value; a cancelled order is not reversed.
-        Dim sStatus As String = "INSERT INTO [Param] ([Param], [Code], [Description], [Value], [NumField1]) VALUES ('SALES_ORDER_FINANCIAL_STATUS', @Code, @Code, @Status, @Status)"
-        Dim lPricedID As Long = Insert(typConnection, sStatus, New Hashtable From {{"@Code", "PRI"}, {"@Status", CInt(eSalesOrdFinancialStatus.Priced)}})
-        Insert(typConnection, sStatus, New Hashtable From {{"@Code", "CAN"}, {"@Status", CInt(eSalesOrdFinancialStatus.Cancelled)}})
+        Dim lPricedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Priced, ManageParameters.ReturnTypes.NumField1)
         Dim typOrder As cls_SalesOrder = SaveOrder(typConnection, lProductID, lCartonID, 5, lPricedID)
         Dim bPicked As Boolean
         Assert.True(clsSalesOrderAutoDespatch.DespatchSalesOrder(typOrder.ID, True, typConnection, bPicked), typConnection.chlHandler.GetMessageHistory())

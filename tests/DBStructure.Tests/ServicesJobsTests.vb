@@ -250,9 +250,9 @@ Public Class ServicesJobsTests
     <Fact>
     Public Sub ACreditorsNumberForAMailingIsItsChosenTypeOrElseItsDefault()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPhoneID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "PHONE", 0, 0)
+        Dim lPhoneID As Long = clsParamVar.GetID(typConnection, "TELEPHONE_TYPE", TelephoneType.Telephone, ManageParameters.ReturnTypes.FlagField1)
         Dim lAccountsID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "ACCOUNTS", 0, 0)
-        Dim lFaxID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "FAX", 0, 1)
+        Dim lFaxID As Long = clsParamVar.GetID(typConnection, "TELEPHONE_TYPE", TelephoneType.Fax, ManageParameters.ReturnTypes.FlagField1)
         Dim lRemittanceID As Long = TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "REMITTANCE", 4)
         TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "PURCHASE_ORDER", 5)
         For Each typPhone In {New cls_Telephone With {.TelephoneTypeID = lPhoneID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0001", .IsDefault = 1},

@@ -22,7 +22,7 @@ Public Class ServicesLastJobsTests
         Dim lTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
         Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lTypeID, .DirectoryPath = "/srv/templates"}, typConnection))
         typConnection.chlHandler.ServerInterface = New FileServerStandIn
-        Dim lOpenID As Long = TestDatabase.AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
         Dim dteStart As Date = New Date(Now.Year, Now.Month, 1)
         Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = 1, .GLPeriod = dteStart.ToString("yyyyMM"), .PeriodStartDate = dteStart, .PeriodEndDate = dteStart.AddMonths(1).AddSeconds(-1),
                                                        .PeriodName = "This month", .PeriodShortName = "Now", .PeriodStatusID = lOpenID}

@@ -260,9 +260,8 @@ Public Class ServicesLaterJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
         Directory.Delete(EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PurchaseOrder, EnumEmailLogDetailRunType.PurchaseOrder), True)
-        Dim lCompleteID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOG_STATUS", "COMPLETE", EnumEmailLogStatus.Complete)
-        Dim lInProgressID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOG_STATUS", "IN_PROGRESS", EnumEmailLogStatus.InProgress)
-        EmailJobsTests.AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "CANCEL", EnumEmailLogDetailStatus.Cancel)
+        Dim lCompleteID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Complete, ManageParameters.ReturnTypes.NumField1)
+        Dim lInProgressID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.InProgress, ManageParameters.ReturnTypes.NumField1)
         Assert.True(New clsEmailLog.PurchaseOrder(typConnection).EmailPurchaseOrder(New List(Of Long) From {41, 42}))
         Dim lHeaderID As Long = CLng(db.GetDataTable("SELECT [ID] FROM [EmailLogHeader]").Rows(0)(0))
         Dim objLog As New clsEmailLog(typConnection)
@@ -288,8 +287,8 @@ Public Class ServicesLaterJobsTests
     Public Sub AMailLineIsWrittenWithItsAddressesAndItsBodyFilledInLater()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
-        Dim lCreatedID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
-        Dim lPendingID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "PENDING", EnumEmailLogDetailStatus.Pending)
+        Dim lCreatedID As Long = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Created, ManageParameters.ReturnTypes.NumField1)
+        Dim lPendingID As Long = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Pending, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsEmailLogHeader.InsertEmailLogHeader(New cls_EmailLogHeader With {.RunningNo = "EL0009", .Note = "Price list run"}, typConnection))
         Dim lHeaderID As Long = db.Identity
         Dim typLine As New cls_EmailLogLines With {.HeaderID = lHeaderID, .Subject = "Price list 2027", .RefNo = "PL-2027", .StatusID = lCreatedID, .GroupStatusID = lCreatedID}
@@ -324,8 +323,8 @@ Public Class ServicesLaterJobsTests
     <Fact>
     Public Sub ADebtorsDefaultPhoneAndFaxAndTheUsersNameAreFoundForItsLetters()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPhoneTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active], [FlagField1]) VALUES ('TELEPHONE_TYPE', 'PHONE', 'Phone', 1, 0)")
-        Dim lFaxTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active], [FlagField1]) VALUES ('TELEPHONE_TYPE', 'FAX', 'Fax', 1, 1)")
+        Dim lPhoneTypeID As Long = clsParamVar.GetID(typConnection, "TELEPHONE_TYPE", TelephoneType.Telephone, ManageParameters.ReturnTypes.FlagField1)
+        Dim lFaxTypeID As Long = clsParamVar.GetID(typConnection, "TELEPHONE_TYPE", TelephoneType.Fax, ManageParameters.ReturnTypes.FlagField1)
         Dim lDebtorID As Long = Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')")
         Dim sAddPhone As String = "INSERT INTO [Telephone] ([TelephoneTypeID], [ReferenceID], [ReferenceType], [TelephoneNo], [IsDefault]) VALUES (@p0, @p1, @p2, @p3, @p4)"
         Add(typConnection, sAddPhone, lPhoneTypeID, lDebtorID, CInt(ReferenceType.DEBTOR), "02 9000 0001", 0)

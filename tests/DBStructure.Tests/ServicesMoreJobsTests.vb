@@ -140,8 +140,6 @@ Public Class ServicesMoreJobsTests
     <Fact>
     Public Sub SupportStatusRowGivesItsStatus()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'OPEN', 'Open', @p0, 1)", CInt(ICS_Enums.eSupportStatus.Open))
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'CLOSED', 'Closed', @p0, 1)", CInt(ICS_Enums.eSupportStatus.Closed))
         clsSupport_StatusVariables.LoadData(typConnection)
 
         Assert.Equal(ICS_Enums.eSupportStatus.Closed, clsSupport_StatusVariables.GetStatusEnum(clsSupport_StatusVariables.lStatusID_Closed, typConnection))
@@ -153,7 +151,6 @@ Public Class ServicesMoreJobsTests
     Public Sub CrmNoteOnAConsignmentIsFoundAndClosingItOpensTheNextVisit()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'CRM_NOTES', 'CRM notes', 'CRM_Notes', 'TxnNo', 'CN', 4, 1, 1)")
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CRM_STATUS', 'OPEN', 'Open', 0, 1), ('CRM_STATUS', 'CLOSED', 'Closed', 1, 1)")
         Dim lWeeksID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('INTERVAL', 'WEEK', 'Weeks', 2, 1)")
         ' The status IDs are kept for the process; this database's rows are read afresh.
         clsCRM_Notes.StatusID_Open(typConnection) = 0

@@ -20,7 +20,7 @@ Partial Public Class ServicesPrintTests
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Receipt RC0001 Acme Stores EFT<", sPage)
+        Assert.Contains(">Receipt RC0001 Acme Stores EFT manual<", sPage)
         Assert.Contains(">INV0001<", sPage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

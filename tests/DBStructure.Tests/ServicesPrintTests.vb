@@ -59,8 +59,8 @@ Partial Public Class ServicesPrintTests
     Public Sub ABankDepositSlipListsItsChequesAndTotalsAndTheDepositIsRecordedOnTheReceipts()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        Dim lCheque As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "CHQ", ePaymentType.Cheque_Manual)
-        Dim lCash As Long = TestDatabase.AddParam(typConnection, "PAYMENT_TYPE", "CASH", ePaymentType.Cash)
+        Dim lCheque As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.Cheque_Manual, ManageParameters.ReturnTypes.NumField1)
+        Dim lCash As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.Cash, ManageParameters.ReturnTypes.NumField1)
         TestDatabase.AddAutoNumber(typConnection, "BANK_DEPOSIT", "FMS_BankDeposit", "DepositNo", "DEP")
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_BankAccount] ([Code], [BSBNo], [AccountNo], [AccountName]) VALUES ('CBA', '062-000', '1234 5678', 'Acme Operating')"))
         Dim lAccountID As Long = dbc.Identity
@@ -326,8 +326,9 @@ Partial Public Class ServicesPrintTests
     Public Sub AWithholdingTaxCertificatePrintsACopyAPageWithItsTaxesSummedByLineType()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        Dim lLine1 As Long = AddParamRow(typConnection, "WTAX_TYPE", "L1", eWTTaxType.Line1, 80)
-        AddParamRow(typConnection, "WTAX_TYPE", "L6", 15, 120)
+        ' The certificate's place of each tax type's line (NumField2).
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [NumField2] = CASE [NumField1] WHEN 1 THEN 80 ELSE 120 END WHERE [Param] = 'WTAX_TYPE' AND [NumField1] IN (1, 15)"))
+        Dim lLine1 As Long = clsParamVar.GetID(typConnection, "WTAX_TYPE", eWTTaxType.Line1, ManageParameters.ReturnTypes.NumField1)
         Dim lSalary As Long = AddParamRow(typConnection, "WTAX", "SAL", 0, lLine1)
         Dim lRent As Long = AddParamRow(typConnection, "WTAX", "RENT", 0, 0)
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('WTAX_COPYNAMES', 'O', 'Original'), ('WTAX_COPYNAMES', 'C', 'Copy')"))

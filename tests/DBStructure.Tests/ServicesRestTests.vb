@@ -76,9 +76,9 @@ Public Class ServicesRestTests
     <Fact>
     Public Sub StoredDocumentsOfARecordAreCountedByTheirCategorysType()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lCreditorRefID As Long = TestDatabase.AddParam(typConnection, "DOC_STORAGE_REF_TYPE", "CREDITOR", e_DocumentStorage_RefType.Creditor)
-        Dim lDebtorRefID As Long = TestDatabase.AddParam(typConnection, "DOC_STORAGE_REF_TYPE", "DEBTOR", e_DocumentStorage_RefType.Debtor)
-        Dim lInvoiceTypeID As Long = TestDatabase.AddParam(typConnection, "DOC_STORAGE_DOC_TYPE", "INVOICE", e_DocumentStorage_DocType.ThirdPartyInvoice)
+        Dim lCreditorRefID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", e_DocumentStorage_RefType.Creditor, ManageParameters.ReturnTypes.NumField1)
+        Dim lDebtorRefID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", e_DocumentStorage_RefType.Debtor, ManageParameters.ReturnTypes.NumField1)
+        Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_DOC_TYPE", e_DocumentStorage_DocType.ThirdPartyInvoice, ManageParameters.ReturnTypes.NumField1)
         Dim lInvoiceCategoryID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_STORAGE_CATEGORY", "INVOICES", 0)
         Dim lOtherCategoryID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_STORAGE_CATEGORY", "OTHER", 0)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @TypeID WHERE [ID] = @ID", New Hashtable From {{"@TypeID", lInvoiceTypeID}, {"@ID", lInvoiceCategoryID}}))

@@ -89,7 +89,7 @@ Partial Public Class ServicesRoundSixTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrder, EnumEmailLogDetailRunType.CustomerOrder)
         Dim lDebtorTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "DEBTOR", ReferenceType.DEBTOR)
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_RECEIVER', 'SELECT [CustomerID] AS [ReceiverID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order receiver')")
-        Dim lDocketItemID As Long = EmailJobsTests.AddEnumParam(typConnection, "ICS_FORMS_REPORT_ITEM", "DESPATCH_DOCKET", enumICSFormsReportItem.WMS_DespatchDocket)
+        Dim lDocketItemID As Long = clsParamVar.GetID(typConnection, "ICS_FORMS_REPORT_ITEM", enumICSFormsReportItem.WMS_DespatchDocket, ManageParameters.ReturnTypes.NumField1)
         Dim lMailTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField3], [NumField4], [FlagField1], [TextField1], [TextField2], [TextField5], [TextField6]) VALUES ('EXPORT_MAILING_TYPE', 'CUSTOMER_ORDER', 'Customer order', @p0, @p1, @p2, 1, 'MAILMERGE_CUSTOMER_ORDER', 'CustomerOrderID', '1', @p3)",
                                       CInt(EnumEmailAndExportType.CustomerOrder), lDebtorTypeID, lStatementID, lDocketItemID.ToString)
         EmailJobsTests.AddTemplate(typConnection, sFolder, lMailTypeID, "Order <<ORDERNO>> despatched", "Docket_<<ORDERNO>>")
@@ -111,7 +111,7 @@ Partial Public Class ServicesRoundSixTests
         Dim sStore As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSixTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sStore)
         Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "DOCUMENT_STORAGE").ID, .DirectoryPath = sStore}, typConnection))
-        Dim lProductRefID As Long = TestDatabase.AddParam(typConnection, "DOC_STORAGE_REF_TYPE", "PRODUCT", e_DocumentStorage_RefType.Product)
+        Dim lProductRefID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", e_DocumentStorage_RefType.Product, ManageParameters.ReturnTypes.NumField1)
         Dim sName As String = "label-" & Guid.NewGuid().ToString("N") & ".png"
         Dim lDocID As Long = Add(typConnection, "INSERT INTO [DocumentStorage] ([ReferenceTypeID], [ReferenceID], [Filename], [Active]) VALUES (@p0, 12, @p1, 1)", lProductRefID, sName)
         File.WriteAllBytes(Path.Combine(sStore, CStr(lDocID)), {137, 80, 78, 71})

@@ -41,7 +41,7 @@ Public Class ServicesSyncRoundSixTests
         AddAutoNumber(typConnection, "CASH_RECEIPT", "FMS_CashReceiptsHeader", "ReceiptNo", "R")
         Dim lInvoiceDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "INV", eDocumentReferenceType.Debtor_Invoice)
         AddParam(typConnection, "DOCUMENT_REF_TYPE", "RCPT", eDocumentReferenceType.Debtor_Receipt)
-        Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Dim lReceiptTxnTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Receipt, ManageParameters.ReturnTypes.NumField1)
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
@@ -67,7 +67,6 @@ Public Class ServicesSyncRoundSixTests
         ' The parameters in the order PayablesTests adds them: clsDebtorJournalUpdate keeps their IDs for the process.
         Dim lYearID As Long
         Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
         Dim lJournalDocTypeID As Long = AddParam(typConnection, "DOCUMENT_REF_TYPE", "DJNL", 12)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 0)"))
         Dim lDebtorID As Long = typConnection.dbcConnector.Identity()

@@ -104,8 +104,7 @@ Public Class ServicesTests
     Public Sub SavedPosGroupIsListedOnlyForEmployeesOfItsGroupOnThisTerminal()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('POS_ATTRIBUTE_REFERENCE', 'POSGroup', 'POS group', 1, 1)"))
-        Dim lGroupTypeID As Long = dbc.Identity
+        Dim lGroupTypeID As Long = clsParamVar.GetID(typConnection, "POS_ATTRIBUTE_REFERENCE", ePOSAttributeReference.POS_Group, ManageParameters.ReturnTypes.NumField1)
         Assert.True(dbc.ExecSQL("INSERT INTO [POSScreen] ([Name], [Description], [Active]) VALUES ('Front', 'Front counter', 1)"))
         Dim lScreenID As Long = dbc.Identity
         Dim typGroup As New cls_POSGroup(typConnection) With {.Name = "Drinks", .Description = "Cold drinks", .POSScreenID = lScreenID}
@@ -139,7 +138,6 @@ Public Class ServicesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'SUPPORT_NOTES', 'Support notes', 'Support_Notes', 'TxnNo', 'SN', 5, 1, 1)"))
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'OPEN', 'Open', 0, 1), ('SUPPORT_STATUS', 'RECV', 'Received', 1, 1)"))
         clsSupport_StatusVariables.LoadData(typConnection)
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .Detail = "The label printer stopped.",
                                                    .TxnDate = #2026-06-01#, .TxnTime = #2026-06-01 14:05:30#, .StatusID = clsSupport_StatusVariables.lStatusID_Received}
@@ -200,7 +198,6 @@ Public Class ServicesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [NumField1], [NumField2], [Active]) VALUES ('AUTO_NUMBER', 'CRM_NOTES', 'CRM notes', 'CRM_Notes', 'TxnNo', 'CN', 4, 1, 1)"))
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CRM_STATUS', 'OPEN', 'Open', 0, 1), ('CRM_STATUS', 'CLOSED', 'Closed', 1, 1)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('INTERVAL', 'WEEK', 'Weeks', 2, 1)"))
         Dim lWeeksID As Long = dbc.Identity
         ' The status IDs are kept for the process; this database's rows are read afresh.

@@ -96,7 +96,6 @@ Public Class ServicesTraceMoreTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
         TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
-        EmailJobsTests.AddEnumParam(typConnection, "SUPPORT_STATUS", "OPEN", 0)
         clsSupport_StatusVariables.LoadData(typConnection)
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
                                                    .StatusID = clsSupport_StatusVariables.lStatusID_Open}

@@ -82,8 +82,8 @@ Public Class SharedClassDialogTests
     <Fact>
     Public Sub AFormsFieldsTakeTheirSetLengthsAndASaveWithinThemPasses()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lMaxID As Long = TestDatabase.AddParam(typConnection, "FIELD_VALIDATION_TYPE", CInt(eFieldValidationType.MaxLength).ToString, 0)
-        Dim lMinID As Long = TestDatabase.AddParam(typConnection, "FIELD_VALIDATION_TYPE", CInt(eFieldValidationType.MinLength).ToString, 0)
+        Dim lMaxID As Long = clsParamVar.GetID(typConnection, "FIELD_VALIDATION_TYPE", eFieldValidationType.MaxLength, ManageParameters.ReturnTypes.NumField1)
+        Dim lMinID As Long = clsParamVar.GetID(typConnection, "FIELD_VALIDATION_TYPE", eFieldValidationType.MinLength, ManageParameters.ReturnTypes.NumField1)
         For Each kv In {New KeyValuePair(Of Long, Integer)(lMaxID, 6), New KeyValuePair(Of Long, Integer)(lMinID, 3)}
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [NumField2], [NumField3]) VALUES ('FIELD_VALIDATION', 'CODE', 'frmDebtor', 'txtCode', 'Code length', @Type, @Length)",
                                                            New Hashtable From {{"@Type", kv.Key}, {"@Length", kv.Value}}))

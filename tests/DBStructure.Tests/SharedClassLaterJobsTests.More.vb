@@ -272,12 +272,12 @@ Partial Public Class SharedClassLaterJobsTests
     <Fact>
     Public Sub AGridCellsDropDownIsFilledFromAParameterListAndItsChoiceFoundByIDOrKind()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lLastDayID As Long = TestDatabase.AddParam(typConnection, "SHORT_MONTH_DAY_ACTION", "LAST", eShortMonthDayAction.LastDay)
-        Dim lSkipID As Long = TestDatabase.AddParam(typConnection, "SHORT_MONTH_DAY_ACTION", "SKIP", eShortMonthDayAction.Skip)
+        Dim lLastDayID As Long = TestDatabase.AddParam(typConnection, "TASKWEEKENDTYPE", "LAST", eShortMonthDayAction.LastDay)
+        Dim lSkipID As Long = TestDatabase.AddParam(typConnection, "TASKWEEKENDTYPE", "SKIP", eShortMonthDayAction.Skip)
         Dim objHelper As New clsXtraGridEditorHelper(typConnection)
         Dim cboEditor As New DevExpress.XtraEditors.Repository.RepositoryItemComboBox
 
-        objHelper.InitParamObjectComboBox("SHORT_MONTH_DAY_ACTION", cboEditor, "(none)", True)
+        objHelper.InitParamObjectComboBox("TASKWEEKENDTYPE", cboEditor, "(none)", True)
 
         ' The empty choice first, then the list in the order of its kinds.
         Assert.Equal({"", "SKIP", "LAST"}, cboEditor.Items.Cast(Of Object).Select(Function(o) o.ToString).ToArray())

@@ -10,7 +10,7 @@ Public Class SharedClassRoundEightTests
         Dim lLineID As Long = ProductionLineTests.SeedProductionLine(typConnection, "LINE1")
         ProductionLineTests.SaveWeekCalendar(typConnection, lLineID)
         ' Manufacturing installed, read in as the calling program does when it starts; the process-wide list is cleared after.
-        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "MFG", ICS_Enums.enumICSModules.ICSMFG, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.ICSMFG)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.ICSMFG, typConnection, True))
 

@@ -8,10 +8,8 @@ Public Class SharedClassRoundSevenTests
     Public Sub ASentNextJobSmsMarksItsConsignmentsLineOnTheManifest()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "NEXTJOB", EnumEmailAndExportType.Consignment_NextJob_Alert)
-        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        ' MANIFEST_SMS_STATUS is read by its Value: 2 next job sent, 3 next job failed.
-        Dim lSentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_SENT', 'Next job sent', '2')")
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('MANIFEST_SMS_STATUS', 'NEXT_FAILED', 'Next job failed', '3')")
+        ' MANIFEST_SMS_STATUS is read by its Value.
+        Dim lSentID As Long = clsParamVar.GetID(typConnection, "MANIFEST_SMS_STATUS", EnumManifestSmsStatus.ManifestNextJobSent)
         ' Manifest 9 carries consignments 21 and 22; 22 is the next job, whose log CreateNextJobSMSLog writes this way.
         Dim lLineIDs As New List(Of Long)
         For Each lConsignmentID As Long In {21, 22}

@@ -80,7 +80,7 @@ Public Class SharedClassRoundSixTests
     Public Sub CompanyInformationWrittenDirectlyIsInsertedThenUpdated()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The GST cash method, as CompanyTests seeds it (the class keeps the method for the whole process).
-        Dim lCashID As Long = TestDatabase.AddParam(typConnection, "GST_PAYMENT_METHOD", "CASH", 1)
+        Dim lCashID As Long = clsParamVar.GetID(typConnection, "GST_PAYMENT_METHOD", 1, ManageParameters.ReturnTypes.NumField1)
         Dim typInfo As New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .TradingName = "Acme", .ABN = "12 345 678 901", .GSTTypeID = lCashID}
 
         Assert.True(clsCompanyInfo.InsertCompanyInfo(typInfo, typConnection))
@@ -201,8 +201,8 @@ Public Class SharedClassRoundSixTests
     <Fact>
     Public Sub APartysTelephoneGridIsListedAndASecondDefaultNumberRefused()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPhoneID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "PHONE", 0, 0)
-        Dim lFaxID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "FAX", 0, 1)
+        Dim lPhoneID As Long = clsParamVar.GetID(typConnection, "TELEPHONE_TYPE", TelephoneType.Telephone, ManageParameters.ReturnTypes.FlagField1)
+        Dim lFaxID As Long = clsParamVar.GetID(typConnection, "TELEPHONE_TYPE", TelephoneType.Fax, ManageParameters.ReturnTypes.FlagField1)
         For Each typPhone In {New cls_Telephone With {.TelephoneTypeID = lPhoneID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0001", .IsDefault = 1},
                               New cls_Telephone With {.TelephoneTypeID = lPhoneID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0002"},
                               New cls_Telephone With {.TelephoneTypeID = lFaxID, .ReferenceID = 5, .ReferenceType = ReferenceType.CREDITOR, .TelephoneNo = "02 9000 0009", .IsDefault = 1}}
@@ -219,7 +219,7 @@ Public Class SharedClassRoundSixTests
 
             ' One default telephone and one default fax pass.
             Assert.True(objPhones.Populate_Telephone(grdPhones, typPhones, typConnection))
-            Assert.Equal({"PHONE 02 9000 0001", "PHONE 02 9000 0002", "FAX 02 9000 0009"}, typPhones.Select(Function(t) t._TelephoneTypeCode & " " & t.TelephoneNo).ToArray())
+            Assert.Equal({"0 02 9000 0001", "0 02 9000 0002", "1 02 9000 0009"}, typPhones.Select(Function(t) t._TelephoneTypeCode & " " & t.TelephoneNo).ToArray())
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
 
             ' The user ticks the second telephone as the default too.
@@ -284,9 +284,7 @@ Public Class SharedClassRoundSixTests
     Public Sub AConsignmentsCreatedSmsIsQueuedOnceForItsPickupAndWithdrawnAgain()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' SMS installed, read in as the calling program does when it starts; the process-wide list is cleared after.
-        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "SMS", ICS_Enums.enumICSModules.SMS, 1)
-        ' The pending status carries its number in both fields: the queueing reads NumField1, the withdrawal Value.
-        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOG_STATUS', 'PENDING', 'Pending', @p0, @p0)", CInt(EnumEmailLogStatus.Pending))
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.SMS)
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedSender', @p0, '', 0, 0, 0, 0, 0, '', 'Sender')",
                                        "SELECT [SenderTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
         Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EXPORT_MAILING_TYPE', 'CONS_CREATED', 'Consignment created', @p0, @p1)", EnumEmailAndExportType.Consignment_Created_Alert, lStatementID.ToString)

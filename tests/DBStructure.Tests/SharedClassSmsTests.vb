@@ -18,13 +18,6 @@ Public Class SharedClassSmsTests
     ''' its receiver's phone; returns the consignment's ID.
     ''' </summary>
     Private Shared Function SeedConsignmentCreatedSms(typConnection As clsConnectionVars, sHostAndPort As String, sReceiverPhone As String) As Long
-        ' The log and line statuses, read by their numbers.
-        For Each iStatus In {EnumEmailLogStatus.Pending, EnumEmailLogStatus.InProgress, EnumEmailLogStatus.Complete, EnumEmailLogStatus.Fail}
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOG_STATUS', @p0, @p0, @p1, @p1)", iStatus.ToString, CInt(iStatus))
-        Next
-        For Each iStatus In {EnumEmailLogDetailStatus.Send_Successful, EnumEmailLogDetailStatus.Send_Fail, EnumEmailLogDetailStatus.Created}
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EMAILLOGDETAIL_STATUS', @p0, @p0, @p1, @p1)", iStatus.ToString, CInt(iStatus))
-        Next
         ' The consignment-created alert: its recipients' statement (Value), its merge statement (TextField1) and template.
         Dim lRecipientsID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsCreatedReceiver', @p0, '', 0, 0, 0, 0, 0, '', 'Receiver')",
                                         "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")

@@ -23,12 +23,12 @@ Public Class SupportJobsTests
     <Fact>
     Public Sub TheParameterListsAreReadByTheirEnumValues()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lOpenID As Long = TestDatabase.AddParam(typConnection, "CRM_STATUS", "OPEN", 0)
-        Dim lClosedID As Long = TestDatabase.AddParam(typConnection, "CRM_STATUS", "CLOSED", 1)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "CRM_STATUS", 0, ManageParameters.ReturnTypes.NumField1)
+        Dim lClosedID As Long = clsParamVar.GetID(typConnection, "CRM_STATUS", 1, ManageParameters.ReturnTypes.NumField1)
         Dim lInvoiceRefID As Long = TestDatabase.AddParam(typConnection, "DOCUMENT_REF_TYPE", "DINV", eDocumentReferenceType.Debtor_Invoice)
-        Dim lRescheduledID As Long = TestDatabase.AddParam(typConnection, "TASKPREVFOLLMONTH", "RESCHEDULED", eTaskPrevFollMonth.RunAsRescheduled)
+        Dim lRescheduledID As Long = clsParamVar.GetID(typConnection, "TASKPREVFOLLMONTH", eTaskPrevFollMonth.RunAsRescheduled, ManageParameters.ReturnTypes.NumField1)
         Dim lMailTypeID As Long = TestDatabase.AddParam(typConnection, "EXPORT_MAILING_TYPE", "INVOICE", EnumEmailAndExportType.Invoice)
-        Dim lRunTypeID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
+        Dim lRunTypeID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_RUN_TYPE", EnumEmailLogRunType.Invoice, ManageParameters.ReturnTypes.NumField1)
 
         Dim objCRM As New clsCRM_StatusVariables(typConnection)
         Dim objDocRef As New clsDocumentReferenceType(typConnection)
@@ -39,7 +39,7 @@ Public Class SupportJobsTests
         Assert.Equal("DINV", objDocRef.GetDocumentRefType(eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.Description, typConnection))
         Assert.Equal(lRescheduledID, clsTaskPrevFollMonthVar.GetID(eTaskPrevFollMonth.RunAsRescheduled, typConnection))
         Assert.Equal(eTaskPrevFollMonth.RunAsRescheduled, clsTaskPrevFollMonthVar.GetEnumValue(lRescheduledID, typConnection))
-        Assert.Equal("RESCHEDULED", clsTaskPrevFollMonthVar.GetData(lRescheduledID, ManageParameters.ReturnTypes.Description, typConnection))
+        Assert.Equal("Run as rescheduled", clsTaskPrevFollMonthVar.GetData(lRescheduledID, ManageParameters.ReturnTypes.Description, typConnection))
         Assert.Equal("INVOICE", clsEmailAndExportTypeVar.GetValue(EnumEmailAndExportType.Invoice, typConnection, ManageParameters.ReturnTypes.Code))
         Assert.Equal(EnumEmailAndExportType.Invoice, clsEmailAndExportTypeVar.GetEnumValue(lMailTypeID, typConnection))
         Assert.Equal(CStr(lRunTypeID), clsEmailLogRunTypeVar.GetValue(EnumEmailLogRunType.Invoice, typConnection, ManageParameters.ReturnTypes.ID))
@@ -98,7 +98,6 @@ Public Class SupportJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc = typConnection.dbcConnector
         TestDatabase.AddAutoNumber(typConnection, "SUPPORT_NOTES", "Support_Notes", "TxnNo", "SN")
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('SUPPORT_STATUS', 'OPEN', 'Open', 0, 1)"))
         clsSupport_StatusVariables.LoadData(typConnection)
         Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee'), ('BOB', 'Bob Stone')"))
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = #2026-06-01#, .TxnTime = #2026-06-01 14:05:30#,
@@ -114,7 +113,7 @@ Public Class SupportJobsTests
 
         Assert.Equal({"ANNA", "BOB"}, tblHistory.Rows.Cast(Of DataRow).Select(Function(r) r("AllocatedToName").ToString).ToArray)
         Assert.Equal(#2026-06-05#, CDate(tblHistory.Rows(1)("FollowUpDate")))
-        Assert.Equal("OPEN", tblHistory.Rows(1)("StatusCode").ToString)
+        Assert.Equal("Open", tblHistory.Rows(1)("StatusCode").ToString)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -198,8 +197,8 @@ Public Class SupportJobsTests
     Public Sub APendingMailRunIsNumberedAndFoundByItsNumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
-        Dim lRunTypeID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
-        Dim lPendingID As Long = TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
+        Dim lRunTypeID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_RUN_TYPE", EnumEmailLogRunType.Invoice, ManageParameters.ReturnTypes.NumField1)
+        Dim lPendingID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Pending, ManageParameters.ReturnTypes.NumField1)
         Dim typHeader As New cls_EmailLogHeader With {.RunningTypeID = lRunTypeID, .StatusID = lPendingID, .EmailAndExportType = EnumEmailAndExportType.Invoice}
         Assert.True(clsEmailLogHeader.InsertEmailLogHeaderForPending(typHeader, typConnection))
         Dim lID As Long, sRunningNo As String = "EL0001"

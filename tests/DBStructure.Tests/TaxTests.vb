@@ -6,8 +6,7 @@ Public Class TaxTests
     ''' the BAS_PERIOD_STATUS parameters (open, closed) come first. Returns the year.
     ''' </summary>
     Friend Shared Function AddBASQuarter(ByVal typConnection As clsConnectionVars) As cls_FMS_BAS_Year
-        Dim lOpenID As Long = AddParam(typConnection, "BAS_PERIOD_STATUS", "OPEN", 1)
-        AddParam(typConnection, "BAS_PERIOD_STATUS", "CLOSED", 2)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "BAS_PERIOD_STATUS", 1, ManageParameters.ReturnTypes.NumField1)
         Dim typYear As New cls_FMS_BAS_Year With {.Name = "2026", .StartDate = #1/1/2026#, .EndDate = #3/31/2026#, .NoOfPeriods = 3, .Active = 1}
         typYear.BAS_Calendar = {New cls_FMS_BAS_Calendar With {.BASPeriod = "202601", .PeriodName = "January", .PeriodShortName = "Jan", .PeriodStartDate = #1/1/2026#, .PeriodEndDate = #1/31/2026#, .PeriodStatusID = lOpenID},
                                 New cls_FMS_BAS_Calendar With {.BASPeriod = "202602", .PeriodName = "February", .PeriodShortName = "Feb", .PeriodStartDate = #2/1/2026#, .PeriodEndDate = #2/28/2026#, .PeriodStatusID = lOpenID},

@@ -112,11 +112,8 @@ Public Class TransportJobsMoreTests
     Public Sub WebUserIsQueuedAnEmailWhenTheirConsignmentsNumberChanges()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The e-mail queue's statuses, run types and numbering.
-        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        Dim lCreatedID As Long = TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
+        Dim lCreatedID As Long = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Created, ManageParameters.ReturnTypes.NumField1)
         Add(typConnection, "UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @p0", lCreatedID)
-        TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "CONSIGNMENT", EnumEmailLogRunType.Consignment)
-        TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "CONNOTE", EnumEmailLogDetailRunType.ConsignmentNote)
         TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
         ' Web user Jo sees prices, Kim does not; both have an address.
         Dim sUser As String = "INSERT INTO [WebUser] ([UserName], [DisplayName], [Active], [HidePricing]) VALUES (@p0, @p0, 1, @p1)"

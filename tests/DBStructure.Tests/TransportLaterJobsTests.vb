@@ -276,7 +276,6 @@ Partial Public Class TransportLaterJobsTests
     <Fact>
     Public Sub PreDeliveryBookingAndConfirmationQueueAnSmsToTheReceiversMobile()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         Dim lMobileTypeID As Long = TestDatabase.AddParam(typConnection, "TELEPHONE_TYPE", "MOBILE", 2)
         Dim lstTypeIDs As New List(Of Long)
         For Each eType As EnumEmailAndExportType In {EnumEmailAndExportType.ConsignPreDelivery, EnumEmailAndExportType.PreDeliveryConfirmation}

@@ -250,15 +250,14 @@ Public Class TransportRecordsTests
     Public Sub AfterAPickupTheNextStopsReceiverIsQueuedAnSms()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' Transport and SMS installed, read in as the calling program does when it starts; the process-wide list is cleared after.
-        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "TMS", ICS_Enums.enumICSModules.TMS, 1)
-        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "SMS", ICS_Enums.enumICSModules.SMS, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.TMS)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.SMS)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.TMS, typConnection, True))
             ' The next-job alert: its recipients are the consignment's receiver (the type's Value names that statement), and its template.
             Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title]) VALUES ('smsNextJobReceiver', @p0, '', 0, GETDATE(), 0, 0, 0, 0, '', 'Next job receiver')",
                                            "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
             Dim lTypeID As Long = Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('EXPORT_MAILING_TYPE', 'NEXTJOB', 'Next job', @p0, @p1)", EnumEmailAndExportType.Consignment_NextJob_Alert, lStatementID.ToString)
-            TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
             Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
             Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Next job", .TemplateForID = lTypeID, .Message = "Your driver is on the way"}, typConnection))
             ' Manifest 9: the first stop is delivered, the second (consignment 21) is next.

@@ -109,7 +109,7 @@ Public Class WarehouseFollowUpTests
     <Fact>
     Public Sub AProductsSalesToDateTotalItsInvoicedOrdersInThePeriodOrInTheYear()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim colSale As New Hashtable From {{"@InvoicedID", TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "INVOICED", eSalesOrdFinancialStatus.Invoiced)}}
+        Dim colSale As New Hashtable From {{"@InvoicedID", clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Invoiced, ManageParameters.ReturnTypes.NumField1)}}
         ' The financial statuses are kept for the process; a new instance loads them again from this database.
         Dim typFinancialStatuses As New clsSalesOrderFinancialStatusVariables(typConnection)
         Dim lstPeriods As New List(Of cls_FMS_GL_Calendar)

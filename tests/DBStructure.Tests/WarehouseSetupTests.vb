@@ -79,10 +79,6 @@ Public Class WarehouseSetupTests
     Public Sub AStockOrderIsQueuedForE_MailToItsCustomer()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         With typConnection.dbcConnector
-            For Each objParam In {({"EMAILLOG_RUN_TYPE", "STOCK_ORDER"}, CInt(EnumEmailLogRunType.StockOrder)), ({"EMAILLOGDETAIL_RUN_TYPE", "STOCK_ORDER"}, CInt(EnumEmailLogDetailRunType.StockOrder)),
-                                  ({"EMAILLOG_STATUS", "PENDING"}, CInt(EnumEmailLogStatus.Pending)), ({"EMAILLOGDETAIL_STATUS", "CREATED"}, CInt(EnumEmailLogDetailStatus.Created))}
-                Assert.True(.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Type)", New Hashtable From {{"@Param", objParam.Item1(0)}, {"@Code", objParam.Item1(1)}, {"@Type", objParam.Item2}}))
-            Next
             Assert.True(.ExecSQL("INSERT INTO [Email] ([EmailTypeID], [ReferenceID], [ReferenceType], [EmailAddress], [IsDefault]) VALUES (0, 9, @Type, 'stores@example.test', 1)", New Hashtable From {{"@Type", CInt(ReferenceType.DEBTOR)}}))
         End With
         TestDatabase.AddAutoNumber(typConnection, "EMAIL_LOG_HEADER", "EmailLogHeader", "RunningNo", "EL")
