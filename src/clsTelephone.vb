@@ -794,10 +794,10 @@ Public Class clsTelephone
 
         result = ""
         Try
-            lFaxTypeID = Val(clsTelephoneVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.FlagField2))
+            lFaxTypeID = Val(clsTelephoneVar.GetValue(eType, typConnection, ManageParameters.ReturnTypes.ID))
             For i = 0 To typPhoneFax.Length - 1
                 With typPhoneFax(i)
-                    ' The fax type ID comes from the type's FlagField2, and Val turns a
+                    ' The fax type ID is the ID of the type's row, and Val turns a
                     ' non-numeric value into 0. For Fax, only a default whose type equals that ID
                     ' qualifies. For any other type, the first default row of any type is
                     ' returned, fax included. Returns "" when nothing matches.
