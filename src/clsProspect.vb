@@ -199,7 +199,7 @@ Public Class clsProspect
             Dim lCRMNotesTypeID As Long
 
             'Get the Notes Type
-            lCRMNotesTypeID = clsParamVar.GetID(typConnection, "CRM_NOTES_TYPE", 0, ManageParameters.ReturnTypes.Code)
+            lCRMNotesTypeID = clsParamVar.GetID(typConnection, "CRM_NOTES_TYPE", 0, ManageParameters.ReturnTypes.NumField1)
 
             'Check Record lock
             If CheckRecordLocks(lProspectID, bFromEdit, typConnection) = False Then Exit Function

@@ -41,6 +41,7 @@ Public Class ServicesFurtherJobsTests
         Assert.Equal("02 9000 1000", Scalar(typConnection, "SELECT [TelephoneNo] FROM [Telephone] WHERE [ReferenceType] = 6 AND [ReferenceID] = @p0", lDebtorID))
         Assert.Equal("buyer@newco.test", Scalar(typConnection, "SELECT [EmailAddress] FROM [Email] WHERE [ReferenceType] = 6 AND [ReferenceID] = @p0", lDebtorID))
         Assert.Equal(lDebtorID, CLng(Scalar(typConnection, "SELECT [DebtorID] FROM [CRM_Notes] WHERE [ProspectID] = @p0 AND [IsProspect] = 0", typProspect.ID)))
+        Assert.Equal(clsParamVar.GetID(typConnection, "CRM_NOTES_TYPE", CRM_NotesType.Debtor, ManageParameters.ReturnTypes.NumField1), CLng(Scalar(typConnection, "SELECT [NotesTypeID] FROM [CRM_Notes] WHERE [ProspectID] = @p0", typProspect.ID)))
         Assert.Equal(lDebtorID, CLng(Scalar(typConnection, "SELECT [CustomerID] FROM [SalesOrder_Quote] WHERE [OrderNo] = 'Q-1' AND [ProspectID] = 0")))
         Dim typRead As cls_Prospect = clsProspect.GetProspect(typProspect.ID, typConnection)
         Assert.Equal(lDebtorID, typRead.DebtorID)
@@ -100,8 +101,8 @@ Public Class ServicesFurtherJobsTests
     <Fact>
     Public Sub AnSmsLogEntryIsEditedWithItsLineAndDeleted()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lPendingID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        Dim lSentID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAILLOG_STATUS", "COMPLETE", EnumEmailLogStatus.Complete)
+        Dim lPendingID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Pending, ManageParameters.ReturnTypes.NumField1)
+        Dim lSentID As Long = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Complete, ManageParameters.ReturnTypes.NumField1)
         EmailJobsTests.AddEnumParam(typConnection, "EXPORT_MAILING_TYPE", "ORDER", EnumEmailAndExportType.CustomerOrder)
         Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.CustomerOrder, 42, typConnection))
         Dim typLog As cls_SMSLog = clsSMSLog.GetSMSLog(" WHERE [DocumentID] = 42", typConnection)
